@@ -1,0 +1,1200 @@
+using System;
+using System.Text;
+
+using System.Security;
+using System.Security.Cryptography;
+
+using System.Data;
+using System.Data.CData.OAuthUtilities;
+using System.Data.CData.JSONObject;
+using System.Data.CData.XMLObject;
+
+namespace System.Data.CData.OAuthUtilities {
+#region OAuthUtils
+	internal class OAuthUtils {
+
+		private string CallbackURL;
+		private string ConsumerKey;
+		private string ConsumerSecret;
+		private bool SendClientAuthInHeader;
+		private string JwtAssertionParamName;
+		private string Token;
+		private string TokenSecret;
+		private string JwtAssertion;
+		private t JSObj;
+		private bEb XMLObjHandler;
+		private string Scope;
+		private byte[] StrPrivateKey;
+		private string CertStore;
+		private string CertStoreType;
+		private string CertStorePassword;
+		private string CertSubject;
+		private IrX m_Config;
+		private string DataForm;
+		private string FormContentType;
+		private string m_Resp;
+		private string m_Request;
+
+		private IOH m_Hashtable = new IOH();
+
+		private int SignatureMethod = HMAC_SHA1;
+
+		private int OauthVersion = OAUTH_VERSION_1;
+
+		private bool m_IsJWTGrant = false;
+
+		private int AccessType = SIG_TYPE_HEADER;
+
+		private int AccessTokenGrantType = AUTHORIZATIONCODE;
+
+		private int TokenUseType = 0;
+
+		// OAuth versions
+		internal const int OAUTH_VERSION_1 = 1;
+		internal const int OAUTH_VERSION_2 = 2;
+
+		// Where the authorization is placed
+		internal const int SIG_TYPE_HEADER = 0;
+		internal const int SIG_TYPE_REQUEST = 1;
+
+		// Signature methods
+		internal const int HMAC_SHA1 = 0;
+		internal const int RSA_SHA1 = 1;
+		internal const int PLAINTEXT = 2;
+		internal const int HMAC_SHA256 = 3;
+
+		// Grant types
+		internal const int AUTHORIZATIONCODE = 0;
+		internal const int PASSWORD = 1;
+		internal const int IMPLICIT = 2;
+		internal const int CLIENT = 3;
+		internal const int REFRESHTOKEN = 4;
+		internal const int WEB_SERVER = 5;
+
+		//Constructors
+		public OAuthUtils(IKd aConnection) {
+			JSObj = new t();
+			XMLObjHandler = new bEb();
+			if(aConnection != null) {
+				m_Config = aConnection.qJ();
+				AL.OW(aConnection.qa(), m_Config, false);
+			}
+			InitializeOAuth();
+		}
+
+		public void SetConfigValue(string key, string value) {
+			if( m_Config != null) {
+				m_Config.yh(key, value);
+			}
+		}
+
+		//ClientId
+		public string GetClientId() {
+			return ConsumerKey;
+		}
+		public void SetClientId(string A) {
+			ConsumerKey = A;
+		}
+
+		//ClientSecret
+		public string GetClientSecret() {
+			return ConsumerSecret;
+		}
+		public void SetClientSecret(string i) {
+			ConsumerSecret = i;
+		}
+
+		//Parameters
+		public IOH GetParams() {
+			return m_Hashtable;
+		}
+		public int GetParamCount() {
+			return m_Hashtable.u();
+		}
+		public string GetParamName(int index) {
+			return ((gEz)m_Hashtable.B(index)).W();
+		}
+		public string GetParamValue(int index) {
+			return ((gEz)m_Hashtable.B(index)).Q();
+		}
+
+		public string GetLastResponse() {
+			return m_Resp;
+		}
+		public string GetLastRequest() {
+			return m_Request;
+		}
+
+		//Signature method
+		public string GetSignatureMethod() {
+			switch (SignatureMethod) {
+			case HMAC_SHA1:
+				return "HMAC-SHA1";
+			case HMAC_SHA256:
+				return "HMAC-SHA256";
+			case RSA_SHA1:
+				return "RSA-SHA1";
+			case PLAINTEXT:
+				return "PLAINTEXT";
+			default:
+				// Values passed to SetSignatureMethod outside 0–3 surface here when signing.
+				throw new Ab(gEt.D("Unknown signature method.", new object[0]));
+			}
+		}
+		public void SetSignatureMethod(int S) {
+			SignatureMethod = S;
+		}
+
+		public byte[] GetPrivateKey() {
+			return StrPrivateKey;
+		}
+		public void SetPrivateKey(byte[] k) {
+			StrPrivateKey = k;
+		}
+
+		//Certificate used for RSA-SHA1
+		public string GetCertStore() {
+			return CertStore;
+		}
+		public void SetCertStore(string S) {
+			CertStore = S;
+		}
+		public string GetCertStoreType() {
+			return CertStoreType;
+		}
+		public void SetCertStoreType(string S) {
+			CertStoreType = S;
+		}
+		public string GetCertStorePassword() {
+			return CertStorePassword;
+		}
+		public void SetCertStorePassword(string S) {
+			CertStorePassword = S;
+		}
+		public string GetCertSubject() {
+			return CertSubject;
+		}
+		public void SetCertSubject(string S) {
+			CertSubject = S;
+		}
+
+		//Token
+		public string GetToken() {
+			return Token;
+		}
+		public void SetToken(string S) {
+			Token = S;
+		}
+
+		//Token secret
+		public string GetTokenSecret() {
+			return TokenSecret;
+		}
+		public void SetTokenSecret(string S) {
+			TokenSecret = S;
+		}
+
+		//Version
+		public string GetVersion() {
+			return OauthVersion == OAUTH_VERSION_1 ? "1.0" : "2.0";
+		}
+		public void SetVersion(string A) {
+			// Any string starting with "1" selects 1.0. Anything else, including "", selects 2.0,
+			// and null throws.
+			OauthVersion = A.StartsWith("1") ? OAUTH_VERSION_1 : OAUTH_VERSION_2;
+		}
+
+		public void SetJWTGrant(bool a) {
+			m_IsJWTGrant = a;
+		}
+
+		public void SetJwtAssertion(string S) {
+			JwtAssertion = S;
+		}
+
+		public void SetCallbackURL(string C) {
+			CallbackURL = C;
+		}
+
+		//set OAuth grant type
+		public void SetGrantType(string S) {
+			// An unrecognised name leaves the current grant type unchanged, and null throws.
+			S = S.ToLower();
+			if(S.Equals("code")) {
+				AccessTokenGrantType = AUTHORIZATIONCODE;
+			}else if(S.Equals("implicit")) {
+				AccessTokenGrantType = IMPLICIT;
+			}else if(S.Equals("password")) {
+				AccessTokenGrantType = PASSWORD;
+			}else if(S.Equals("client")) {
+				AccessTokenGrantType = CLIENT;
+			}else if(S.Equals("refresh")) {
+				AccessTokenGrantType = REFRESHTOKEN;
+			}else if(S.Equals("web_server")) {
+				AccessTokenGrantType = WEB_SERVER;
+			}
+		}
+
+		public void SetScope(string S) {
+			Scope = S;
+		}
+
+		//logfile
+		public void SetLogFile(string value) {
+			if(m_Config != null) {
+				// Logging settings are best effort, and a failure to store them is ignored.
+				try{
+					m_Config.yh("logfile", value);
+				}
+				catch(Exception) {
+				}
+			}
+		}
+		//verbosity
+		public void SetVerbosity(string value)
+		{
+			if(m_Config != null) {
+				try{
+					m_Config.yh("verbosity", value);
+				}
+				catch(Exception) {
+				}
+			}
+		}
+		//hiderequestfromlogfile
+		public void SetHideRequestFromLogFile(bool value) {
+			if(m_Config != null) {
+				try{
+					m_Config.yh("hiderequestfromlogfile", (value?"true":"false") );
+				}
+				catch(Exception) {
+				}
+			}
+		}
+
+		public long GenerateTimeStamp() {
+			// Whole seconds since the Unix epoch in UTC, with the fraction truncated.
+			TimeSpan ts = DateTime.UtcNow - new DateTime(1970, 1, 1);
+			return (long)ts.TotalSeconds;
+		}
+
+		public string GetSignatureBaseString(string HttpMethod, string URL) {
+			return BuildSignatureBaseString(HttpMethod, URL);
+		}
+
+		/// <summary>
+		/// Defaults are 1.0, HMAC-SHA1, header placement, the code grant and empty credentials.
+		/// </summary>
+		private void InitializeOAuth() {
+
+			CallbackURL = "";
+			ConsumerKey = "";
+			ConsumerSecret = "";
+			m_Hashtable.Clear();
+			SignatureMethod = HMAC_SHA1;
+			Token = "";
+			TokenSecret = "";
+			OauthVersion = OAUTH_VERSION_1;
+			AccessType = SIG_TYPE_HEADER;
+			AccessTokenGrantType = AUTHORIZATIONCODE;
+			TokenUseType = 0;
+
+		}
+
+		/// <summary>
+		/// Returns the index of the first parameter whose u() flag equals isURL and whose name
+		/// equals the lowercased key, or -1.
+		/// </summary>
+		private int ContainsKeyValue(string key, bool isURL)
+		{
+			key = key.ToLower();
+			for(int i = 0; i < m_Hashtable.u(); i++)
+			{
+				gEz h = (gEz)m_Hashtable.B(i);
+				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
+					return i;
+				}
+			}
+			return (-1);
+
+		}
+
+		private void AddParamIfMissing(string key, string value)
+		{
+			if( ContainsKeyValue(key, true) < 0 && !AL.fM(value) ) {
+				m_Hashtable.Add(new gEz(key,value));
+			}
+		}
+
+		//sort key=value pairs by key, then by value
+		private void SortParams(IOH list)
+		{
+			int count = list.u();
+			for (int i = 0; i < count; i++)
+			{
+				for (int j = count - 1; j > i; j--)
+				{
+					string LH = (string)list.B(j - 1);
+					string RH = (string)list.B(j);
+					string LHKey, LHValue, RHKey, RHValue;
+
+					int lhIndex = LH.IndexOf('=');
+					if(lhIndex != -1) {
+						LHKey = ItW.V(LH, 0, lhIndex);
+						LHValue = ItW.V(LH, lhIndex + 1);
+					}
+					else {
+						LHKey = LH;
+						LHValue = "";
+					}
+
+					int rhIndex = RH.IndexOf('=');
+					if(rhIndex != -1) {
+						RHKey = ItW.V(RH, 0, rhIndex);
+						RHValue = ItW.V(RH, rhIndex + 1);
+					}
+					else {
+						RHKey = RH;
+						RHValue = "";
+					}
+
+					if(lhIndex == -1) {
+						list.I(LH + "=", j - 1);
+					}
+					if(rhIndex == -1) {
+						list.I(RH + "=", j);
+					}
+
+					bool isGreater;
+					if(!LHKey.Equals(RHKey) ) {
+						isGreater = (string.CompareOrdinal(LHKey, RHKey) > 0);
+					} else {
+						isGreater = ( string.CompareOrdinal(LHValue, RHValue) > 0 );
+					}
+					if (isGreater) {
+						list.I(RH, j - 1);
+						list.I(LH, j);
+					}
+				}
+			}
+		}
+
+		private void ParseKeyValue(string text, string separator, IOH list)
+		{
+			string[] kvpairs = AL.mA(text, separator);
+			if (kvpairs != null)
+			{
+				for(int i = 0; i < kvpairs.Length; i++) {
+					list.Add(kvpairs[i]);
+				}
+			}
+		}
+
+		/*
+		Method & URI Scheme + Host + Path & sorted parameters
+		*/
+		private string BuildSignatureBaseString(string HttpMethod, string URL)
+		{
+			int i;
+
+			ItP sb = new ItP();
+
+			sb.lq(HttpMethod.ToUpper());  //needs to be uppercase
+			sb.lq('&');
+			int index = URL.IndexOf("://");
+			if (index < 0) {
+				URL = "http://" + URL;
+				index = 4;
+			}
+			index += 3;
+
+			string URIScheme = ItW.V(URL, 0, index).ToLower();
+			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
+				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+			}
+			sb.lq(EncodeParam(URIScheme, OauthVersion));
+
+			URL = ItW.V( URL, index );
+			index = URL.IndexOf('/');
+			if(index < 0){
+				index = URL.IndexOf('?');
+			}
+			if (index < 0){
+				index = URL.Length;
+			}
+			string Hostname = ItW.V(URL, 0, index).ToLower();
+
+			if (Hostname.Length < 1) {
+				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+			}
+
+			URL = (index < URL.Length) ? ItW.V(URL, index) : "";
+			index = Hostname.IndexOf(':');
+			if (index > 0){
+				if ((URIScheme.Equals("http://") && ItW.V(Hostname, (index+1)).Equals("80")) || 
+					(URIScheme.Equals("https://") && ItW.V(Hostname, (index+1)).Equals("443")) ) {
+						Hostname = ItW.V(Hostname, 0, index);
+				}
+			}
+
+			sb.lq(EncodeParam(Hostname, OauthVersion));
+			string  Path = "";
+
+			if (URL.Length > 0)
+			{
+				index = URL.IndexOf('?');
+				if (index < 0){
+					sb.lq(EncodeParam(URL, OauthVersion));
+				}else{
+					sb.lq(EncodeParam(ItW.V(URL, 0, index), OauthVersion));
+					Path = ItW.V(URL, (index+1));
+				}
+			}
+			sb.lq('&');
+
+			//Create a temporary list to encode
+			IOH alEncode = new IOH();
+
+			for (i=0; i<m_Hashtable.u(); i++)
+			{
+				gEz h = (gEz)m_Hashtable.B(i);
+				// Only parameters flagged by u() are signed, and realm is always left out. Values
+				// read from a response are stored with false as the third argument, so they never
+				// reach the base string.
+				if (h.u() && (!h.W().Equals("realm")) ) {
+					alEncode.Add(EncodeParam(h.W(), OauthVersion) + "=" + EncodeParam(h.Q(), OauthVersion) );
+				}
+			}
+			if( !( (AL.fM(DataForm)) || AL.fM(FormContentType) )) {
+				if(FormContentType.ToLower().Equals ("application/x-www-form-urlencoded")) {
+					if(Path.Length > 0) {
+						Path += "&";
+					}
+					Path += DataForm;
+				}
+			}
+					
+			if( Path.Length > 0) {
+				IOH form_hashtable = new IOH();
+
+				ParseKeyValue(Path, "&", form_hashtable);
+				IOH tempFormtable = new IOH();
+
+				for (i=0; i<form_hashtable.u(); i++)
+				{
+					tempFormtable.Clear();
+					ParseKeyValue((string)form_hashtable.B(i), "=", tempFormtable); 
+					//these are already encoded
+					if( tempFormtable.u() >= 1 ) {
+						// Query and form pairs are taken as already encoded and are not encoded
+						// again. A pair with no '=' is signed with an empty value, as in "a=".
+						alEncode.Add((string)tempFormtable.B(0) + "=" + (tempFormtable.u() < 2 ? "" : (string)tempFormtable.B(1)));
+					}
+				}
+			}
+			if (alEncode.u() > 0)
+			{
+				ItP tempSB = new ItP();
+				SortParams(alEncode);
+				for (i=0; i < alEncode.u(); i++) {
+					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
+					// way as a percent-encoded one.
+					tempSB.lq(AL.Oy((string)alEncode.B(i), "+", "%20"));
+					if (i != (alEncode.u()-1)){
+						tempSB.lq('&');
+					}
+				}
+				sb.lq(EncodeParam(tempSB.ToString(), OauthVersion));
+			}
+			return sb.ToString();
+		}
+
+		private string BuildAuthorizationString(string HttpMethod, string URL, int accesstype) {
+			
+			//Add any required data to our parameters
+			AddParamIfMissing("oauth_token", Token);
+			AddParamIfMissing("oauth_version", GetVersion());
+			AddParamIfMissing("oauth_signature_method", GetSignatureMethod());
+			AddParamIfMissing("oauth_consumer_key", ConsumerKey);
+			AddParamIfMissing("oauth_timestamp", ""+GenerateTimeStamp());
+			AddParamIfMissing("oauth_nonce", AL.K());
+
+			// '+' is protected as %2B before decoding so a literal plus in the secret survives
+			// into the key.
+			string EncodedTokenSecret = AL.tO(AL.fQ(TokenSecret.Replace("+", "%2B")), true);
+
+			//Do different things depending upon our signature method
+			if(SignatureMethod == PLAINTEXT) {
+				// Both secrets are always joined by '&', even when the token secret is empty. For
+				// example, "cs" and "" give "cs&".
+				AddParamIfMissing("oauth_signature", ConsumerSecret + "&" + EncodedTokenSecret);
+			}
+			else {
+				byte[] HttpString = AL.Qv(BuildSignatureBaseString(HttpMethod, URL));
+				if(SignatureMethod == HMAC_SHA1){
+	
+					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+	
+					try{
+						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA1"), gEK.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+					}
+					catch(Exception) {
+						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+					}
+				}
+				else if(SignatureMethod == HMAC_SHA256) {
+					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+					try {
+						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA-256"), gEK.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+					}
+					catch(Exception) {
+						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+					}
+				}    
+				else if(SignatureMethod == RSA_SHA1){
+					// With no key bytes set, the signer's output from the certificate store is
+					// kept in StrPrivateKey and then sent as the signature.
+					if (StrPrivateKey == null) {
+						gzt Signer = new gzt();
+						Signer.B(GetSignatureBaseString(HttpMethod, URL));
+						Signer.H(0);
+						Signer.T();
+						Signer.T(CertStore);
+						Signer.m(CertStoreType);
+						Signer.r(CertStorePassword);
+						Signer.V(AL.tN(CertSubject, "*"));
+						Signer.j();
+						StrPrivateKey = Signer.p();
+					}
+					try {
+						AddParamIfMissing("oauth_signature", AL.fN(StrPrivateKey));
+					}
+					catch(Exception) {
+						throw gEt.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
+					}
+				}
+			}
+
+			ItP sb = new ItP();
+			String dbl_q = "=\"";
+			String coma = "\",";
+			
+			if(accesstype==SIG_TYPE_HEADER)
+			{
+				sb.lq("OAuth ");
+			}
+			else if(accesstype==SIG_TYPE_REQUEST)
+			{
+				// Query-string form is key=value&key=value, with no quotes.
+				dbl_q = "="; 
+				coma = "&";
+			}
+			/*
+			Finally build our authentication string */
+			for (int i=0; i<m_Hashtable.u(); i++)
+			{
+				gEz h = (gEz)m_Hashtable.B(i);
+				if(h.u())
+				{
+					sb.lq(h.W());
+					sb.lq(dbl_q);
+					sb.lq(EncodeParam(h.Q(), OauthVersion));
+					sb.lq(coma);
+				}
+			}
+
+			/*
+			Strip off the last character, then return */
+			return ItW.C(sb, 0, sb.T()-1);
+		}
+
+		private void Send2LeggedRequest(string URL, Ij HttpRequestObj, IN HttpPostData) {
+
+			bA Error = null;
+			string Resp = null;
+			Ir respobj = new Ir();
+
+			try{
+				try{
+					if(OauthVersion==OAUTH_VERSION_1)
+					{
+						HttpRequestObj.xS(BuildAuthorizationString("POST", URL, SIG_TYPE_HEADER));
+					}
+					HttpRequestObj.lM(URL);
+					Resp = respobj.H(HttpPostData, "POST");
+				}catch(bA ee){
+					Error = ee;
+				}
+			}finally{
+				// A response body is read even when the request failed, so m_Resp always holds
+				// what the server sent.
+				if (Resp == null)
+				{
+					Resp = respobj.T();
+				}
+				this.m_Resp = Resp;
+			}
+			ProcessOrAdd2LeggedResponseValues(Error, Resp);
+		}
+
+		private void ProcessOrAdd2LeggedResponseValues(bA Error, string strResp)
+		{
+			int index;
+			// The error is thrown straight away only when there is no body. Otherwise the body is
+			// parsed first so any returned token is kept, and the error is thrown at the end.
+			if (Error != null && AL.fM(strResp)) {
+				throw Error;
+			}
+			// Clears the request parameters. After a token call, only the parsed response values
+			// remain.
+			m_Hashtable.Clear();
+			strResp=strResp.Trim();
+			//JSON
+			if (strResp.StartsWith("{"))
+			{
+				JSObj.G();
+				JSObj.M(true);
+				JSObj.H("StringProcessingOptions=3");
+				JSObj.K(strResp);
+				JSObj.W("/");
+				for(int i = 0; i < JSObj.B(); i++)
+				{
+					JSObj.W(JSObj.Y() + "/" + JSObj.S(i));
+					String Type = JSObj.T();
+					//skip nulls
+					if(!AL.tS(Type, "NULL")) {
+						String Key = JSObj.m();
+						String Value = JSObj.k();
+						m_Hashtable.Add(new gEz(Key,Value, false));
+					}
+					JSObj.W("/");
+				}
+
+			//XML
+			}else if (strResp.StartsWith("<"))
+			{
+				XMLObjHandler.W();
+				XMLObjHandler.Q(true);
+				XMLObjHandler.JL("StringProcessingOptions=1");
+				XMLObjHandler.JG(strResp);
+				XMLObjHandler.D("/");
+
+				for (int i = 0; i < XMLObjHandler.u(); i++) {
+					String Key = XMLObjHandler.x(i);
+					String Value = XMLObjHandler.S(i);
+					m_Hashtable.Add(new gEz(Key,Value, false));
+				}
+
+			//Plain old form encoded
+			}else{
+				strResp = AL.fQ(strResp);
+				IOH HT = new IOH();
+				ParseKeyValue(strResp, "&", HT);
+
+				IOH TokenKVPairs = new IOH();
+				for (index=0; index<HT.u(); index++)
+				{
+					TokenKVPairs.Clear();
+					string temp = (string)HT.B(index);
+					// The '=' must sit neither first nor last. "a=" falls through, giving key "a="
+					// and an empty value, and "=x" gives key "=x".
+					if((temp.IndexOf('=') > 0) && ( temp.IndexOf('=') < (temp.Length - 1) ) ) {
+						String x = ItW.V(temp, 0,temp.IndexOf('='));
+						String y = ItW.V(temp, temp.IndexOf('=')+1);
+						TokenKVPairs.Add(x);
+						TokenKVPairs.Add(y);
+					}else {
+						if(!AL.fM(temp))
+						{
+							TokenKVPairs.Add(temp);
+							TokenKVPairs.Add("");
+						}else{
+							TokenKVPairs.Add("");
+							TokenKVPairs.Add("");
+						}
+					}
+					m_Hashtable.Add(new gEz((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
+				}//for
+			}
+			for (int i = 0; i < m_Hashtable.u(); i++) {
+				gEz h = (gEz)m_Hashtable.B(i);
+				if(!h.u()) {
+					String x = h.W().ToLower();
+					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
+					// fill Token.
+					if(x.Equals("oauth_token") || x.Equals("access_token") ) {
+						Token = h.Q();
+					}else if (x.Equals("oauth_token_secret")) {
+						TokenSecret = h.Q();
+					}
+				}
+			}
+			if( Error != null) {
+				throw Error;
+			}
+		}
+
+		/// <summary>
+		/// Updates the first matching request parameter in place, or appends it when there is none.
+		/// </summary>
+		public void AddOrUpdateParam(string key, string value) {
+			int index = ContainsKeyValue(key, true);
+			if (index >= 0) {
+				((gEz)m_Hashtable.B(index)).E(value);
+			}
+			else {
+				m_Hashtable.Add(new gEz(key, value));
+			}
+		}
+
+		public static string SHA256(string randomString){
+			byte[] bytes;
+			try{
+				System.Security.Cryptography.SHA256Managed crypt = new System.Security.Cryptography.SHA256Managed();
+				bytes = crypt.ComputeHash(System.Text.Encoding.UTF8.GetBytes(randomString),0, System.Text.Encoding.UTF8.GetByteCount(randomString));
+				ItP SB = new ItP();
+				for(int i=0;i< bytes.Length;i++){
+					string conv = bytes[i].ToString("x2");
+					if(conv.Length==1)
+						SB.lq('0');
+					SB.lq(conv);
+				}
+				return SB.ToString();
+			}catch(Exception){
+				return "";
+			}
+		}
+
+		public void GetAccessToken(
+			string AccessTokenURL, 
+			string Verifier, 
+			string RefreshToken, 
+			bool UseHash, 
+			bool UsingBasicAuth,
+			bool SendClientCredentials,
+			IOj Headers, 
+			IOj OtherParams, 
+			IOj ExtraParams) {
+
+			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
+			IN HttpPostData = new IN(HttpConfigObj);
+
+			if(UsingBasicAuth) {
+				// Basic auth forces the client grant, so the Authorization header is cleared after
+				// the request.
+				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
+				AccessTokenGrantType = CLIENT;
+			}
+			HttpPostData.S((IE)new NullOAuthEventHandler());
+			if(!AL.fM(DataForm))
+			{
+				HttpPostData.r(DataForm);
+				HttpConfigObj.xi(FormContentType);
+			}
+			if (Headers != null) {
+				IOF HeaderKeys = Headers.N();
+				while (HeaderKeys.nM()) {
+					string Key = HeaderKeys.nd().ToString();
+					HttpConfigObj.A(Key, Headers.p(Key).ToString());
+				}
+			}
+
+			if (AL.fM(AccessTokenURL)) {
+				throw gEt.E("OAuthException", "No access token URL specified.", new object[0]);
+			}
+
+			//1.0
+			if(OauthVersion==OAUTH_VERSION_1)
+			{
+				if(!AL.fM(Verifier)) {
+					AddParamIfMissing("oauth_verifier", Verifier);
+				}
+				if (AL.fM(ConsumerKey)) {
+					throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+				}
+				if (AL.fM(ConsumerSecret)) {
+					throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+				}
+			}
+			//2.0
+			else if(OauthVersion==OAUTH_VERSION_2)
+			{
+				ItP sb = new ItP();
+				if(m_IsJWTGrant) {
+					// A JWT grant skips every grant-type check and sends the assertion under
+					// JwtAssertionParamName.
+					AddParamIfMissing("grant_type","urn:ietf:params:oauth:grant-type:jwt-bearer");
+					AddParamIfMissing(JwtAssertionParamName, JwtAssertion);
+					if( SendClientAuthInHeader ) {
+						AddParamIfMissing("client_id",ConsumerKey);
+						AddParamIfMissing("client_secret",ConsumerSecret);
+					}
+				}
+				else {
+
+					//IMPLICIT cannot request a token
+					if (AccessTokenGrantType == IMPLICIT) {
+						// The implicit grant returns its token from the authorization URL, so it
+						// has no token request.
+						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+					}
+
+					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
+						if (AL.fM(Verifier)) {
+							throw gEt.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
+						}
+					}
+	  
+					if (!UsingBasicAuth) {
+						if(SendClientCredentials){
+							AddParamIfMissing("client_id", ConsumerKey);
+							if (UseHash) {
+								if (AccessTokenGrantType != REFRESHTOKEN) {
+									// The hash is sent in place of client_secret. It is SHA-256 of
+									// secret|code as 64 lowercase hex characters, and is empty if
+									// hashing fails.
+									AddParamIfMissing("hash", SHA256(ConsumerSecret + "|" + Verifier));
+								}
+							} else {
+								AddParamIfMissing("client_secret", ConsumerSecret);
+							}
+						}
+						if (AccessTokenGrantType != REFRESHTOKEN) {
+							AddParamIfMissing("code", Verifier);
+							if (AL.fM(CallbackURL)) {
+								// With no callback set, the out-of-band redirect URI is used. The
+								// same rule applies in GetAuthorizationURL.
+								AddParamIfMissing("redirect_uri", "urn:ietf:wg:oauth:2.0:oob");
+							}else {
+								AddParamIfMissing("redirect_uri", CallbackURL);
+							}
+						} else {
+							if (AL.fM(RefreshToken)) {
+								throw gEt.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
+							}
+							AddParamIfMissing("refresh_token", RefreshToken);
+							if (UseHash) {
+								AddParamIfMissing("hash", SHA256(ConsumerSecret + "|" + RefreshToken));
+							}
+						}
+					}
+
+					switch (AccessTokenGrantType) {
+					case AUTHORIZATIONCODE: AddParamIfMissing("grant_type", "authorization_code"); break;
+					case PASSWORD: AddParamIfMissing("grant_type", "password"); break;
+					case CLIENT: AddParamIfMissing("grant_type", "client_credentials"); break;
+					case REFRESHTOKEN: AddParamIfMissing("grant_type", "refresh_token"); break;
+					case WEB_SERVER: AddParamIfMissing("type", "web_server"); break;
+					}
+				}
+
+				IOY<string> alSkipList = new IOY<string>();
+				for (int i=0; i<m_Hashtable.u(); i++)
+				{
+					gEz h = (gEz)m_Hashtable.B(i);
+					if(h.u())
+					{
+						string LHKey = EncodeParam(h.W(), OauthVersion);
+						sb.lq(LHKey);
+						sb.lq('=');
+						string v; 
+						// ExtraParams is keyed by the encoded name. Its value replaces the stored
+						// one as-is, without encoding, and that key is then not appended a second
+						// time.
+						if (ExtraParams.ContainsKey(LHKey)) {
+							v = (String)ExtraParams.p(LHKey);
+							alSkipList.Add(LHKey);
+						}
+						else {
+							v = EncodeParam(h.Q(), OauthVersion);
+						}
+						sb.lq(v);
+						sb.lq('&');
+					}
+				}
+
+				IOF dec = ExtraParams.N();
+				while( dec.nM() ) {
+					string key = (string)dec.nd();
+					if(!alSkipList.Contains(key)) {
+						sb.lq(key);
+						sb.lq('=');
+						sb.lq(ExtraParams.p(key));
+						sb.lq('&');
+					}
+				}
+
+				// Drops the trailing '&'. With no parameters, the body is empty.
+				if (sb.T() > 0) {
+					HttpPostData.r(ItW.C(sb, 0, sb.T() - 1));
+				}else {
+					HttpPostData.r("");
+				}
+
+				HttpConfigObj.xi("application/x-www-form-urlencoded");
+
+			} 
+			try{
+				Send2LeggedRequest(AccessTokenURL, HttpConfigObj, HttpPostData);
+			}
+			finally{
+				// The request text is saved before r() clears the post data.
+				m_Request = HttpPostData.M();
+				// A Basic header must not carry over onto later calls that reuse this config.
+				if( AccessTokenGrantType == CLIENT) {
+					HttpConfigObj.xS("");
+				}
+				HttpPostData.r();
+			}
+		}
+
+		public string GetAuthorizationString(string HttpMethod, string URL) {
+
+			ItP sb = new ItP();
+			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
+				sb.lq(URL);
+				// The separator is '?' unless the URL already has a query.
+				sb.lq(URL.IndexOf('?') < 0?'?':'&');
+			}
+			if (OauthVersion==OAUTH_VERSION_1)
+			{
+				sb.lq(BuildAuthorizationString(HttpMethod, URL, AccessType));
+			}
+			else if (OauthVersion==OAUTH_VERSION_2)
+			{
+				if( AccessType == SIG_TYPE_REQUEST) {
+					sb.lq("access_token=");
+					sb.lq(EncodeParam(Token, OauthVersion));
+				}
+				else if(AccessType == SIG_TYPE_HEADER && TokenUseType == 0)
+				{
+					// Bearer mode discards the builder, and the token is sent unencoded.
+					sb = new ItP();
+					sb.lq("Bearer ");
+					sb.lq(Token);
+				}
+			}
+			return sb.ToString(); 
+		}
+
+		public void RequestToken(string RequestTokenURL) {
+
+			if (AL.fM(ConsumerKey)) {
+				throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+			}
+			if (AL.fM(ConsumerSecret)) {
+				throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+			}
+			if (AL.fM(RequestTokenURL)) {
+				throw gEt.E("OAuthException", "No request token URL specified.", new object[0]);
+			}
+
+			if (AL.fM(CallbackURL)) {
+				AddParamIfMissing("oauth_callback", "oob");
+			}else{
+				AddParamIfMissing("oauth_callback", CallbackURL);
+			}
+
+			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
+			IN HttpPostData = new IN(HttpConfigObj);
+			HttpPostData.S((IE)new NullOAuthEventHandler());
+			try{
+				Send2LeggedRequest(RequestTokenURL, HttpConfigObj, HttpPostData);
+			} finally{
+				m_Request = HttpPostData.M();
+				HttpPostData.r();
+			}
+		}
+
+		public string GetAuthorizationURL(string authorizationURL, IOj extraParams) {
+
+			if (AL.fM(authorizationURL)) {
+				throw gEt.E("OAuthException", "No authorization URL specified.", new object[0]);
+			}
+
+			ItP authURL = new ItP();
+			authURL.lq(authorizationURL);
+			authURL.lq(authorizationURL.IndexOf('?') < 0?'?':'&');
+
+			//oAuth 1.0 and 2.0
+			if (extraParams.o() > 0)
+			{
+				IOF AKeys = extraParams.N();
+				while(AKeys.nM()) {
+					object Key = AKeys.nd();
+					string Value = (string)extraParams.p(Key);
+					// "fromresponse" is a placeholder replaced by the token obtained earlier.
+					if((Key.Equals("token") || Key.Equals("oauth_token")) && Value.Equals("fromresponse")) {
+						Value = Token;
+					}
+					authURL.lq(Key + "=");
+					authURL.lq(EncodeParam(Value, OauthVersion));
+					authURL.lq('&');
+				}
+			}
+			else
+			{
+				if(OauthVersion==OAUTH_VERSION_1)
+				{
+					if (AL.fM(Token)) {
+						throw gEt.E("OAuthException", "No token specified in Token property.", new object[0]);
+					}
+					authURL.lq( "oauth_token=");
+					authURL.lq(EncodeParam(Token, OauthVersion));
+				}else if(OauthVersion==OAUTH_VERSION_2) {
+					if (AL.fM(ConsumerKey)) {
+						throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+					}
+					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
+						(AccessTokenGrantType != WEB_SERVER) ) {
+						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+					}
+					AddParamIfMissing("client_id",ConsumerKey);
+					// The code grant asks for "code". Implicit and web_server both ask for
+					// "token".
+					AddParamIfMissing("response_type",((AccessTokenGrantType == AUTHORIZATIONCODE)  ? "code" : "token"));
+					if (AL.fM(CallbackURL)) {
+						AddParamIfMissing("redirect_uri","urn:ietf:wg:oauth:2.0:oob");
+					}else {
+						AddParamIfMissing("redirect_uri",CallbackURL);
+					}
+
+					for (int i=0; i<m_Hashtable.u(); i++)
+					{
+						gEz h = (gEz)m_Hashtable.B(i);
+						if(h.u())
+						{
+							authURL.lq(EncodeParam(h.W(), OauthVersion));
+							authURL.lq('=');
+							authURL.lq(EncodeParam(h.Q(), OauthVersion));
+							authURL.lq('&');
+						}
+					}
+				}
+			}
+
+			// Removes the trailing '&', including the one added at 962 when no parameters follow.
+			if (authURL.ToString().EndsWith("&")) {
+				authURL.E(authURL.T() - 1);
+			}
+			return authURL.ToString();
+		}
+
+		public void ROPCToken(string TokenURL, string UN, string PW, string scope, IOj extraParams, bool UsingBasicAuth) {
+
+			// Clears any user and password in the config before the request is built from it.
+			m_Config.yh("password", (string)null);
+			m_Config.yh("user", (string)null);
+
+			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
+			IN HttpPostData = new IN(HttpConfigObj);
+
+			ItP sb = new ItP();
+			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
+			sb.lq(data);
+
+			if(UsingBasicAuth) {
+				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
+			} else{
+				if(!AL.fM(this.ConsumerKey)) {
+					// client_id and client_secret are appended without encoding, unlike username,
+					// password and scope.
+					sb.lq("&client_id=").lq(this.ConsumerKey);
+				}
+				if(!AL.fM(this.ConsumerSecret)) {
+					sb.lq("&client_secret=").lq(this.ConsumerSecret);
+				}
+			}
+
+			IOF Iter = extraParams.N();
+			while(Iter.nM()) {
+				String Key = (String)Iter.nd();
+				sb.lq("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
+			}
+			HttpPostData.r(sb.ToString());
+			HttpConfigObj.xi("application/x-www-form-urlencoded");
+			try{
+				Send2LeggedRequest(TokenURL, HttpConfigObj, HttpPostData);
+			} finally{
+				m_Request = HttpPostData.M();
+				HttpPostData.r();
+			}
+		}
+
+		//Form data posted with the token request
+		public void SetFormData(string p)
+		{
+			DataForm = p;
+		}
+		public void SetFormContentType(string p)
+		{
+			FormContentType = p;
+		}
+
+		public void SetSendClientAuthInHeader(bool S)
+		{
+			this.SendClientAuthInHeader = S;
+		}
+
+		public void SetJwtAssertionParamName(string L) {
+			JwtAssertionParamName = L;
+		}
+
+		private static Ij GetHTTPConfigObj(IrX aConfig) {
+			if (aConfig == null) {
+				return null;
+			}
+			// Gives token requests the pool key "OAuthOputils" only when ns does not report a
+			// positive value for connectionpoolkey.
+			if (aConfig.ns("connectionpoolkey") <= 0) {
+				aConfig.yh("connectionpoolkey", "OAuthOputils");
+			}
+			return new Ij(aConfig);
+		}
+
+		private static string EncodeParam(string value, int version) {
+			// 1.0 and 2.0 use different percent-encoders, so the same value may encode differently
+			// per version.
+			if (version == OAUTH_VERSION_1) {
+				return AL.fO(value);
+			}
+			return AL.ff(value);
+		}
+	} //ends OAuthUtils
+
+	/// <summary>
+	/// Receives the request's events and ignores every one of them.
+	/// </summary>
+	internal sealed class NullOAuthEventHandler : IE, j {
+
+		public void l(int code, string text) {
+		}
+		public void h(string name, int index, string value) {
+		}
+		public void w(int code, string text) {
+		}
+		public void q(int code) {
+		}
+		public void d(int code, string text) {
+		}
+		public void M(string name, string value) {
+		}
+		public void q(int code, string text, string value) {
+		}
+		public void g(string name, bool[] flags) {
+		}
+		public void t(string name, string uri, string url, string tokenName, string tokenValue, bool refresh) {
+		}
+		public void c(byte[] data, string name, string value, string text, bool[] accept) {
+		}
+		public void n(string text) {
+		}
+		public void l(int code) {
+		}
+		public void n(string name, int index, string value) {
+		}
+		public void c(int code, long position, int length, byte[] data) {
+		}
+	}
+#endregion
+}

@@ -1,0 +1,900 @@
+namespace ceo190K {
+    using System;
+    using System.Web;
+    using System.Windows.Forms;
+    using System.Security.Cryptography;
+    using System.Net.Security;
+    using System.Security.Cryptography.X509Certificates;
+    using System.Management;
+    using EvdeFen.Sql;
+    using System.Data.CData.Exchange;
+
+    
+    class ggC : gVz, IW {
+        
+        public void R(IKd inputs) {
+            O = inputs;
+            gg outputs = new gg(inputs);
+            outputs.o("ews");
+            IOj xpaths = new IOj();
+            H();
+            if (AL.x()) {
+                AL.mz(inputs, null);
+                base.m.xT("UsePlatformHTTPClient=true");
+            }
+            string folderName = O.nU("foldername");
+            string itemId = O.nU("itemid");
+            string changeKey = O.nU("itemchangekey");
+            // "Exchange_Online" is sent to the server as the "Exchange2013_SP1" request version.
+            // Any other platform value is passed through unchanged.
+            string platform = (O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform"));
+            string impersonationHeader = Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+
+
+            // The placeholders are filled in the order of the arguments at the format call below:
+            // {0} is the platform version, {1} the UpdateItem attributes, {2} the item id, {3} the
+            // change key, {4} the update elements and {5} the impersonation header.
+            string envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:UpdateItem {1}>\r\n      <m:ItemChanges>\r\n        <t:ItemChange>\r\n          <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\"/>\r\n          <t:Updates>\r\n{4}          </t:Updates>\r\n        </t:ItemChange>\r\n      </m:ItemChanges>\r\n    </m:UpdateItem>\r\n  </soap:Body>\r\n</soap:Envelope>\r\n";
+
+            // Calendar and Tasks items need extra preparation before the updates are built.
+            if (AL.tS(folderName, "Calendar") || AL.tS(folderName, "Tasks")) {
+                D(O, folderName);
+            }
+            string updates;
+            if (AL.tH(O.nU("isAttendeesTable"), false)) {
+                // This throws if "totalattendees" is missing or not an integer. A count of 0 sends
+                // an empty attendee list, which replaces the existing attendees with none.
+                int attendeeCount = int.Parse(O.nU("totalattendees"));
+                // Any table name containing "iona" writes OptionalAttendees. Every other attendee
+                // table writes RequiredAttendees.
+                string attendeeField = (O.nU("tablename").Contains("iona") ? "OptionalAttendees" : "RequiredAttendees");
+                // The whole attendee list is sent as one SetItemField, so the server replaces the
+                // list rather than merging into it.
+                updates = "            <t:SetItemField>\r\n              <t:FieldURI FieldURI=\"calendar:" + attendeeField + "\" />\r\n              <t:CalendarItem>\r\n                <t:" + attendeeField + ">\r\n";
+                for (int i = 0; i < attendeeCount; i++) {
+                    // Names and addresses are concatenated straight into the XML, so they are
+                    // escaped here to keep characters such as < and & from breaking the markup.
+                    updates = updates + "                  <t:Attendee>\r\n                    <t:Mailbox>\r\n                      <t:Name>" + System.Security.SecurityElement.Escape(O.Un("name", i)) + "</t:Name>\r\n                      <t:EmailAddress>" + System.Security.SecurityElement.Escape(O.Un("emailaddress", i)) + "</t:EmailAddress>\r\n                    </t:Mailbox>\r\n                  </t:Attendee>\r\n";
+                }
+
+                updates = updates + "                </t:" + attendeeField + ">\r\n              </t:CalendarItem>\r\n            </t:SetItemField>\r\n";
+                // Attendee updates send no ChangeKey attribute at all. The attribute text is
+                // replaced by the bare {3} placeholder, and the key is blanked on the next line,
+                // so {3} renders as nothing.
+                envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:UpdateItem {1}>\r\n      <m:ItemChanges>\r\n        <t:ItemChange>\r\n          <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\"/>\r\n          <t:Updates>\r\n{4}          </t:Updates>\r\n        </t:ItemChange>\r\n      </m:ItemChanges>\r\n    </m:UpdateItem>\r\n  </soap:Body>\r\n</soap:Envelope>\r\n".Replace("ChangeKey=\"{3}\"", "{3}");
+                changeKey = "";
+            } else {
+                updates = BuildUpdates(folderName);
+            }
+
+            // The attributes are computed from the folder name for both the attendee path and the
+            // field path.
+            string attributes = BuildUpdateAttributes(folderName);
+            IN request = new IN(base.m);
+            request.r(AL.mb(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
+            string response = "";
+            try {
+                try {
+                    response = new Ir().m(request);
+                    string responseXml = request.M();
+                    // Any response body that does not contain "xml" (case-insensitive) is rejected
+                    // as a 500 error before the result is parsed.
+                    if (responseXml.ToLower().Contains("xml")) {
+                        outputs.V(responseXml);
+                    } else {
+                        throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
+                    }
+
+                    // Success is detected by the text "NoError" anywhere in the response, not by
+                    // parsing the ResponseCode element.
+                    if (response.IndexOf("NoError") >= 0) {
+                        string itemsPath = "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/Items/{0}/ItemId";
+                        // The item element name is chosen per folder, and the new Id and ChangeKey
+                        // are read from that element.
+                        string itemPath = AL.mb(itemsPath, N(folderName));
+                        xpaths.j(itemPath + "@Id", "ItemId");
+                        xpaths.j(itemPath + "@ChangeKey", "ChangeKey");
+                        outputs.P(xpaths, itemPath, false);
+                        outputs.m(response);
+                        outputs.I();
+                    } else {
+                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
+                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
+                        // Clearing the output name lets the error row be read back as row 0 below.
+                        outputs.o("");
+                        outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
+                        outputs.m(response);
+                        INb<IrX> rows = outputs.Y();
+                        // A non-success response is turned into an exception that carries the
+                        // server's ResponseCode and MessageText.
+                        throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+                    }
+                } catch (Exception ex) {
+                    // A SOAP fault replaces whatever exception was caught with one built from
+                    // faultcode and faultstring. This happens only when a response was actually
+                    // received and it contains "<s:Fault>". Every failure then leaves wrapped in
+                    // Ab.
+                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
+                        xpaths.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        xpaths.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                        outputs.o("");
+                        outputs.P(xpaths, "/Envelope/Body/Fault", false);
+                        outputs.m(response);
+                        INb<IrX> faultRows = outputs.Y();
+                        ex = new bA("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
+                    }
+
+                    throw new Ab(ex);
+                }
+            } finally {
+                // The request is released on every path, including success, error responses and
+                // faults.
+                request.r();
+            }
+
+
+        }
+        
+
+        /// <summary>
+        /// Builds the UpdateItem change elements from the indexed inputs fieldname#, fieldvalue#,
+        /// fieldotheruri#, fieldotherxpath# and fieldotherindex#. Each input position i gets its
+        /// own change element numbered [i], unless it is merged into an earlier position that
+        /// targets the same field.
+        /// </summary>
+        private string BuildUpdates(string tableName) {
+            var changes = new gA();
+            var setFields = new INb<string>();
+            var map = new INq<string, string>();
+            changes.H(false);
+            string elementName = N(tableName);
+            var paths = new INb<eZ>();
+            for (int i = 0; i < O.ni("fieldname"); i++) {
+                bool merged = false;
+                var path = "";
+                var keyPath = "";
+                string fieldIndex = O.Un("fieldotherindex", i);
+                string fieldXPath = O.Un("fieldotherxpath", i);
+                string fieldUri = O.Un("fieldotheruri", i);
+                string fieldValue = O.Un("fieldvalue", i);
+                string fieldName = O.Un("fieldname", i);
+                string changePath = "t:SetItemField[" + i + "]";
+                var isDelete = false;
+                // An empty value becomes a DeleteItemField. Deletes carry only the field URI and
+                // never a value element.
+                if (AL.fM(fieldValue)) {
+                    changePath = "t:DeleteItemField[" + i + "]";
+                    isDelete = true;
+                }
+
+                // The test is a substring check against "Recurrence_Type,Recurrence_Duration". Any
+                // field name found inside that text, including an empty name, produces no change
+                // element at all.
+                if ("Recurrence_Type,Recurrence_Duration".IndexOf(fieldName) < 0) {
+                    if (AL.fM(fieldIndex)) {
+                        path = changePath + "/t:FieldURI@FieldURI";
+                        map.tk(path, fieldUri);
+                        setFields.Add(path);
+                    } else {
+                        // Indexed fields write both FieldURI and FieldIndex. Both are keyed to the
+                        // field URI here, and later use of the map decides what is emitted.
+                        path = changePath + "/t:IndexedFieldURI@FieldURI";
+                        map.tk(path, fieldUri);
+                        setFields.Add(path);
+                        path = changePath + "/t:IndexedFieldURI@FieldIndex";
+                        map.tk(path, fieldUri);
+                        setFields.Add(path);
+                    }
+
+                    if (!isDelete) {
+                        path = changePath + "/" + elementName;
+                        // Names containing "_Aggregate" are appended as their own element under
+                        // the item element.
+                        if (fieldName.IndexOf("_Aggregate") > -1) {
+                            path = path + "/" + fieldName;
+                        }
+
+                        if (!AL.fM(fieldXPath)) {
+                            // An explicit XPath replaces the default item-element path entirely.
+                            path = changePath + "/" + u(elementName, fieldXPath, fieldIndex);
+                        }
+
+                        // A trailing slash is trimmed so that the last segment, and the @Key path
+                        // derived from it, are not empty.
+                        if (path.Substring(path.Length - 1).Equals("/")) {
+                            path = path.Substring(0, path.Length - 1);
+                        }
+
+                        // "{key}" marks where the Key attribute belongs. The text before the
+                        // marker becomes keyPath, and the marker itself is removed from the value
+                        // path.
+                        if (path.IndexOf("{key}") > -1) {
+                            keyPath = path.Substring(0, path.IndexOf("{key}"));
+                            path = path.Replace("{key}", "");
+                        } else if (path.IndexOf("{rec_type}") > -1) {
+                            path = path.Replace("{rec_type}", Y());
+                        } else if (path.IndexOf("{rec_dur}") > -1) {
+                            path = path.Replace("{rec_dur}", Q());
+                        }
+
+                        // Merging: when an earlier field shares more than one segment name with
+                        // this path and has the same URI, this value is written into that earlier
+                        // change element instead of a new one.
+                        var enumerator = paths.C();
+                        try {
+                            while (enumerator.MoveNext()) {
+                                eZ existing = enumerator.get_Current();
+                                INb<string> commonSegments = existing.o(path);
+                                if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
+                                    // The FieldURI entry for this position is removed from the
+                                    // map, so the merged position emits no FieldURI of its own.
+                                    map.o(changePath + "/t:FieldURI@FieldURI");
+                                    var segmentEnumerator = commonSegments.C();
+                                    try {
+                                        while (segmentEnumerator.MoveNext()) {
+                                            string segment = segmentEnumerator.get_Current();
+                                            // Each shared segment is pinned to its first instance
+                                            // ([0]) so that both values land inside the same
+                                            // element.
+                                            path = AL.Oy(path, "/" + segment, "/" + segment + "[0]");
+                                        }
+                                    } finally {
+                                        ((IDisposable)segmentEnumerator)?.Dispose();
+                                    }
+
+                                    // The change index is renumbered. For example, position 3
+                                    // merging into position 1 turns "SetItemField[3]" into
+                                    // "SetItemField[1]".
+                                    path = AL.Oy(path, "[" + i + "]", "[" + existing.u() + "]");
+                                    path = AddPrefix("t", elementName, path);
+                                    map.tk(path, fieldValue);
+                                    setFields.Add(path);
+                                    merged = true;
+                                }
+                            }
+                        } finally {
+                            ((IDisposable)enumerator)?.Dispose();
+                        }
+
+                        // Only unmerged paths are remembered, so later fields can merge only into
+                        // the first occurrence of a field.
+                        if (!merged) {
+                            var item = new eZ(path, fieldUri, i);
+                            paths.Add(item);
+                            path = AddPrefix("t", elementName, path);
+                            map.tk(path, fieldValue);
+                            setFields.Add(path);
+                            if (!AL.fM(fieldIndex)) {
+                                if (!AL.fM(keyPath)) {
+                                    // The Key attribute goes on the element that held "{key}", or
+                                    // otherwise on the value element itself.
+                                    map.tk(keyPath + "@Key", fieldIndex);
+                                    setFields.Add(keyPath);
+                                } else {
+                                    map.tk(path + "@Key", fieldIndex);
+                                    setFields.Add(path);
+                                }
+                            }
+                        }
+                    }
+                }
+            }
+
+            // The output order follows setFields. Entries whose map key was removed or never set
+            // are skipped.
+            var fieldEnumerator = setFields.C();
+            try {
+                while (fieldEnumerator.MoveNext()) {
+                    string field = fieldEnumerator.get_Current();
+                    if (map.ContainsKey(field)) {
+                        changes.B(field, map.E(field));
+                    }
+                }
+            } finally {
+                ((IDisposable)fieldEnumerator)?.Dispose();
+            }
+
+            var str = changes.ToString();
+            // A change element left with nothing inside, for example after a merge, is dropped
+            // from the output text.
+            str = AL.Oy(str, "<t:SetItemField></t:SetItemField>", "");
+            string result = str;
+            return result;
+        }
+        
+        /// <summary>
+        /// Prefixes every segment after a slash. For example, "t:SetItemField[0]/Contact/Name"
+        /// becomes "t:SetItemField[0]/t:Contact/t:Name". The first segment must already carry its
+        /// prefix.
+        /// </summary>
+        private string AddPrefix(string prefix, string elementName, string path) {
+            string s = path.Replace("/", "/" + prefix + ":");
+            return s;
+        }
+
+        /// <summary>
+        /// Overwrite conflict resolution is always sent. Folder "calendar" (matched
+        /// case-sensitively) and any folder name containing "attendees" add the meeting-invitation
+        /// mode, which defaults to SendToNone. "contacts" and "tasks" add nothing. Every other
+        /// folder adds SaveOnly.
+        /// </summary>
+        private string BuildUpdateAttributes(string folderName) {
+            var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
+            string disposition = " MessageDisposition=\"SaveOnly\"";
+            string invitations = (AL.fM(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
+            if (folderName.Equals("calendar") || folderName.ToLower().Contains("attendees")) {
+                attributes += invitations;
+            } else if (!folderName.Equals("contacts") && !folderName.Equals("tasks")) {
+                attributes += disposition;
+            }
+
+            string result = attributes;
+            
+            return result;
+        }
+
+
+        public string c() {
+            string info = r();
+            
+            return info;
+        }
+
+        
+        /// <summary>
+        /// Describes the inputs and outputs of this operation. Inputs ending in # are indexed and
+        /// read by position.
+        /// </summary>
+        protected internal virtual string r() {
+            string info = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" + bY.E("ews") + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid                desc='The ID of the item to be updated.' /><input name=itemchangekey         desc='The ChangeKey of the item to be updated.' /><input name=foldername            desc='The folder where the item to be updated is contained.'/><input name=platform              desc='The Exchange platform to use for the request.'/><input name=fieldname#            desc='The names of the columns to be updated.'/><input name=fieldvalue#           desc='The value of the columns to be updated.'/><input name=fieldotherxpath#      desc='The XPath of the column for the request/response.'/><input name=fieldotherindex#      desc='The index used to distinguished IndexedFields.'/><input name=fielduri#             desc='The Exchange-specific URI for the column.'/><output name=itemid               desc='The ID of the item.' /><output name=itemchangekey        desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+            
+            return info;
+        }
+        
+        private static string[] specialFieldUris = new string[1] { "contacts:PhysicalAddress" };
+        
+        /// <summary>
+        /// Records the value path, field URI and input position of a field already written, so that
+        /// later fields can merge into its change element.
+        /// </summary>
+        internal sealed class eZ {
+            private string fullPath;
+
+            private string parentSegment;
+
+            private string uri;
+
+            private int position;
+            
+            public eZ(string path, string fieldUri, int index) {
+                // Backslashes are normalised to slashes so that segment matching works.
+                fullPath = AL.Oy(path, "\\", "/");
+                parentSegment = GetParentSegment();
+                uri = fieldUri;
+                position = index;
+            }
+
+            public string C() {
+                string result = uri;
+                
+                return result;
+            }
+
+            public int u() {
+                int result = position;
+                
+                return result;
+            }
+            
+            /// <summary>
+            /// The path must have at least two segments, or the index below is out of range.
+            /// </summary>
+            private string GetParentSegment() {
+                string[] segments = ItW.m(fullPath, "/");
+                string parent = segments[segments.Length - 2];
+                
+                return parent;
+            }
+
+            /// <summary>
+            /// Returns the segment names shared with another path, after dropping that path's first
+            /// segment, which is the change element. Names are compared pairwise, so a name
+            /// repeated in both paths is counted more than once.
+            /// </summary>
+            public INb<string> o(string path) {
+                var common = new INb<string>();
+                path = AL.Oy(path, "\\", "/");
+                path = ItW.V(path, path.IndexOf("/") + 1);
+                var ownSegments = ItW.m(fullPath, "/");
+                var otherSegments = ItW.m(path, "/");
+                string[] ownArray = ownSegments;
+                foreach (var own in ownArray) {
+                    string[] otherArray = otherSegments;
+                    foreach (var other in otherArray) {
+                        if (AL.tS(own, other)) {
+                            common.Add(own);
+                        }
+                    }
+                }
+
+                INb<string> result = common;
+                
+                return result;
+            }
+        }
+    }
+
+    internal class ggX {
+        private string columnName;
+        private string value;
+        private SqlTable table;
+        private ComparisonType comparison = ComparisonType.NONE;
+
+        public string Y() {
+            string result = columnName;
+            
+            return result;
+        }
+
+        public void x(string s) {
+            columnName = s;
+        }
+
+        public void S(ComparisonType c) {
+            comparison = c;
+        }
+
+        public void j(string v) {
+            value = v;
+        }
+
+        public SqlTable T() {
+            SqlTable result = table;
+            
+            return result;
+        }
+
+        public void H(SqlTable t) {
+            table = t;
+        }
+    }
+    
+    /// <summary>
+    /// Works in two modes. With a map, it collects column conditions and leaves the tree unchanged.
+    /// With a column, values and count, it rewrites an IN condition on that column.
+    /// </summary>
+    internal sealed class ggH : SqlModifier {
+        private string column;
+
+        private string values;
+
+        private int valueCount;
+
+        private INq<string, ggX> conditions;
+        
+        public ggH(INq<string, ggX> collected) {
+            conditions = collected;
+        }
+
+        public ggH(string columnName, string columnValues, int count) {
+            column = columnName;
+            values = columnValues;
+            valueCount = count;
+        }
+        
+        protected override SqlConditionNode Visit(SqlConditionNode expression) {
+            SqlConditionNode result;
+            if (expression is SqlCriteria) {
+                var sqlCriteria = (SqlCriteria)expression;
+                var @operator = sqlCriteria.GetOperator();
+                string columnName = null;
+                string value = null;
+                // Either side may hold the column. An IN list yields a value only when it has
+                // exactly one entry; otherwise the value stays null.
+                if (sqlCriteria.GetLeft() is SqlGeneralColumn && !(sqlCriteria.GetRight() is SqlExpressionList)) {
+                    columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
+                    SqlExpression right = sqlCriteria.GetRight();
+                    value = right.Evaluate().GetValueAsString(null);
+                } else if (sqlCriteria.GetRight() is SqlGeneralColumn && !(sqlCriteria.GetLeft() is SqlExpressionList)) {
+                    columnName = ((SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName();
+                    SqlExpression left = sqlCriteria.GetLeft();
+                    value = left.Evaluate().GetValueAsString(null);
+                } else if (sqlCriteria.GetLeft() is SqlGeneralColumn && sqlCriteria.GetRight() is SqlExpressionList) {
+                    columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
+                    var listValues = new INb<string>();
+                    ms.H(sqlCriteria, listValues, columnName, -1);
+                    if (listValues.f() == 1) {
+                        value = listValues.FP(0);
+                    }
+                }
+
+                if (conditions != null) {
+                    if (columnName != null) {
+                        var condition = new ggX();
+                        condition.x(columnName);
+                        condition.j(value);
+                        condition.S(@operator);
+                        // Conditions are keyed by the lower-cased column name.
+                        conditions.tk(columnName.ToLower(), condition);
+                    }
+
+                    result = base.Visit(expression);
+                } else {
+                    // An IN condition on the target column is rebuilt. With a count of 0 or less,
+                    // the values become a single quoted equality with quotes doubled. Otherwise
+                    // they are spliced into IN (...) as given, so they must already be valid SQL
+                    // literals.
+                    result = ((@operator != ComparisonType.IN || !AL.tS(columnName, column)) ? base.Visit(expression) : ((valueCount <= 0) ? SqlParser.Parse("select * from t where [" + column + "]='" + (values ?? "").Replace("'", "''") + "'").GetSelect().GetCriteria() : SqlParser.Parse("select * from t where [" + column + "] IN (" + values + ")").GetSelect().GetCriteria()));
+                }
+            } else {
+                result = base.Visit(expression);
+            }
+
+            return result;
+        }
+    }
+
+    internal class ggY
+    {
+        public string Q;
+
+        public string P;
+
+        public string j;
+
+        public string F;
+
+        public string O;
+
+        public string Y;
+
+        public string m;
+
+        public string t;
+
+        public string X;
+
+        public string c;
+
+        public string d;
+
+        public string w;
+
+        public void r(IKd inputs, IrX outputs)
+        {
+            K(inputs, outputs, new VzV());
+        }
+
+        public void L(IKd inputs, IrX outputs)
+        {
+            K(inputs, outputs, new Vzb());
+        }
+
+        /// <summary>
+        /// Connection properties override the defaults only when they are non-empty.
+        /// </summary>
+        protected internal virtual void Fn(IKd inputs, IrX outputs)
+        {
+            IDataConnection connection = (IDataConnection)inputs.nn("connection");
+            if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
+            {
+                O = connection.GetConnectionProperty("OAuthVersion");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("OAuthAuthorizationUrl")))
+            {
+                Y = connection.GetConnectionProperty("OAuthAuthorizationUrl");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("OAuthAccessTokenUrl")))
+            {
+                m = connection.GetConnectionProperty("OAuthAccessTokenUrl");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("OAuthRequestTokenUrl")))
+            {
+                t = connection.GetConnectionProperty("OAuthRequestTokenUrl");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("OAuthRefreshTokenURL")))
+            {
+                X = connection.GetConnectionProperty("OAuthRefreshTokenURL");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("OAuthGrantType")))
+            {
+                F = connection.GetConnectionProperty("OAuthGrantType");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty("CallbackUrl")))
+            {
+                Q = connection.GetConnectionProperty("CallbackUrl");
+            }
+        }
+
+        protected internal virtual void Fl(IKd inputs, IrX outputs)
+        {
+            // The OAuth version is written under both "version" and "oauthversion".
+            outputs.yh("version", O);
+            outputs.yh("OAuthAuthorizationUrl", Y);
+            outputs.yh("OAuthAccessTokenUrl", m);
+            outputs.yh("callbackurl", Q);
+            outputs.yh("oauthversion", O);
+            ggK.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
+            // The client id and secret are read back after ggK.z has filled them into the outputs.
+            P = outputs.nX("client_id");
+            j = outputs.nX("client_secret");
+        }
+
+        /// <summary>
+        /// The order matters. Connection settings are read first, then the outputs are filled
+        /// (which sets the client id and secret), and only then is a granttype input allowed to
+        /// override the grant.
+        /// </summary>
+        protected internal void K(IKd inputs, IrX outputs, IW authorizer)
+        {
+            Fn(inputs, outputs);
+            Fl(inputs, outputs);
+            if (!AL.fM(inputs.nU("granttype")))
+            {
+                F = inputs.nU("granttype");
+            }
+
+            outputs.yh("granttype", F);
+            // OAuth 1.0 additionally needs a request token URL.
+            if (!AL.fM(O) && O.Equals("1.0") && AL.fM(t))
+            {
+                throw gEt.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
+            }
+
+            if (AL.fM(m))
+            {
+                throw gEt.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
+            }
+
+            // Refresh requests use the separate refresh URL when one is set.
+            if ("REFRESH".Equals(F) && !AL.fM(X))
+            {
+                outputs.yh("OAuthAccessTokenUrl", X);
+            }
+
+            // The client id and secret are required for every grant except PASSWORD.
+            if (!AL.tS(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
+            {
+                throw gEt.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
+            }
+
+            if (!AL.fM(inputs.nU("authmode")))
+            {
+                string authMode = inputs.nU("authmode");
+                // Any auth mode other than "web" (case-insensitive) is sent as "App".
+                if (authMode.ToLower().Equals("web"))
+                {
+                    outputs.yh("authmode", "Web");
+                }
+                else
+                {
+                    outputs.yh("authmode", "App");
+                }
+            }
+
+            if (!AL.fM(inputs.nU("Verifier")))
+            {
+                outputs.yh("verifier", inputs.nU("Verifier"));
+            }
+
+            if (!AL.fM(inputs.nU("AuthToken")))
+            {
+                outputs.yh("AuthToken", inputs.nU("AuthToken"));
+            }
+
+            if (!AL.fM(inputs.nU("AuthSecret")))
+            {
+                outputs.yh("AuthSecret", inputs.nU("AuthSecret"));
+            }
+
+            if (!AL.fM(inputs.nU("CallbackUrl")))
+            {
+                outputs.yh("CallbackUrl", inputs.nU("CallbackUrl"));
+            }
+
+            if (!AL.fM(inputs.nU("State")))
+            {
+                outputs.yh("State", inputs.nU("State"));
+            }
+
+            inputs.Ud(authorizer, outputs);
+        }
+    }
+
+    class ggL : ggY {
+        public static string D;
+
+        public static string[] U;
+
+        public static string[] Y;
+
+        public static string[] n;
+
+        public static string s;
+
+        public static string e;
+
+        public static string w;
+
+        public static string m;
+
+        public static string dkl;
+
+        public static string O;
+
+        private string endpointVersion;
+
+        public string I = null;
+
+        public string a = null;
+
+        public string V = "common";
+
+        public string k = null;
+
+        private bool adminConsent = false;
+
+        /// <summary>
+        /// Version 2.0 endpoints take a scope from the outputs. Any other version takes the
+        /// resource passed in.
+        /// </summary>
+        public ggL(string resource, IrX outputs) {
+            endpointVersion = outputs.nX("oauthendpointversion");
+            base.O = "2.0";
+            SetEndpointUrls();
+            K(outputs);
+            if (AL.tS(endpointVersion, "2.0")) {
+                k = outputs.nX("scope");
+            } else {
+                a = resource;
+            }
+        }
+        
+        /// <summary>
+        /// Admin consent forces the CODE grant and the admin-consent authorization URL.
+        /// </summary>
+        public void Q(IKd inputs, IrX outputs) {
+            adminConsent = true;
+            F = "CODE";
+            K(inputs, outputs, new Vzb());
+        }
+        
+        public static void K(IrX outputs)
+        {
+            outputs.yq("errormessagepath", "/json/error_description");
+            outputs.yq("errorcodepath", "/json/error_codes");
+        }
+
+        protected internal override void Fn(IKd inputs, IrX outputs)
+        {
+            IDataConnection connection = (IDataConnection)inputs.nn("connection");
+            if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
+            {
+                a = connection.GetConnectionProperty("AzureADResource");
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty(dkl)))
+            {
+                V = connection.GetConnectionProperty(dkl);
+            }
+
+            if (!AL.fM(connection.GetConnectionProperty(s)))
+            {
+                // A set ADFS server switches every endpoint to the ADFS URLs in SetEndpointUrls.
+                I = AL.tg(connection.GetConnectionProperty(s), true);
+            }
+
+            // The URLs are rebuilt because the tenant or ADFS server may have changed since
+            // construction.
+            if (!AL.fM(V))
+            {
+                SetEndpointUrls();
+            }
+
+            base.Fn(inputs, outputs);
+        }
+
+        protected internal override void Fl(IKd inputs, IrX outputs)
+        {
+            // A resource takes precedence, so a scope is sent only when no resource is set.
+            if (!AL.fM(a))
+            {
+                outputs.yh("oauthparam:resource", a);
+            }
+            else if (!AL.fM(k))
+            {
+                outputs.yh("oauthparam:scope", k);
+            }
+
+            base.Fl(inputs, outputs);
+            outputs.yh("authscheme", "NONE");
+            // The client credential grant cannot use the "common" tenant. On the 2.0 endpoint it
+            // also uses the Graph default scope.
+            if (F != null && AL.tS(F, "CLIENT"))
+            {
+                if (AL.tS(endpointVersion, "2.0"))
+                {
+                    outputs.yh("oauthparam:scope", "https://graph.microsoft.com/.default");
+                    outputs.yh("other_options", " ");
+                }
+
+                if (V.Equals("common"))
+                {
+                    throw new bA("500", "When the client credential grant type, the Tenant must be specified!");
+                }
+            }
+
+            // A missing grant, or an admin-consent flow, falls back to CODE.
+            if (F == null || adminConsent)
+            {
+                F = "CODE";
+            }
+        }
+
+        private void SetEndpointUrls()
+        {
+            int endpointIndex = (AL.tS(endpointVersion, "2.0") ? 1 : 0);
+            if (!AL.fM(I))
+            {
+                endpointIndex = 2;
+                if (!I.ToLower().StartsWith("http:") && !I.ToLower().StartsWith("https:"))
+                {
+                    I = "https://" + I;
+                }
+
+                base.Y = AL.mb(U[endpointIndex], I);
+                base.m = AL.mb(Y[endpointIndex], I);
+                X = AL.mb(n[endpointIndex], I);
+                return;
+            }
+
+            if (!adminConsent)
+            {
+                base.Y = AL.mb(U[endpointIndex], V);
+            }
+            else
+            {
+                // Admin consent replaces only the authorization URL. The token and refresh URLs
+                // stay on the normal endpoint.
+                base.Y = AL.mb(D, V);
+            }
+
+            base.m = AL.mb(Y[endpointIndex], V);
+            X = AL.mb(n[endpointIndex], V);
+        }
+        
+        static ggL() {
+            D = "https://login.microsoftonline.com/{0}/adminconsent";
+            U = new string[3]
+            {
+                "https://login.microsoftonline.com/{0}/oauth2/authorize",
+                "https://login.microsoftonline.com/{0}/oauth2/v2.0/authorize",
+                "{0}/adfs/oauth2/authorize"
+            };
+            Y = new string[3]
+            {
+                "https://login.microsoftonline.com/{0}/oauth2/token",
+                "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
+                "{0}/adfs/oauth2/token"
+            };
+            n = new string[3]
+            {
+                "https://login.microsoftonline.com/{0}/oauth2/token",
+                "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
+                "{0}/adfs/oauth2/token"
+            };
+            s = "ADFSServer";
+            e = "ApiVersion";
+            w = "IncludeNavigationProperties";
+            m = "OrganizationUrl";
+            dkl = "Tenant";
+            O = "http://localhost:33333";
+        }
+    }
+}

@@ -1,0 +1,2775 @@
+namespace ceo190K {
+	using System;
+	using System.Data;
+	using System.Data.Common;
+	using System.Linq;
+	using EvdeFen.Sql;
+
+	internal class KN : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation
+	{
+		private static INb<EvdeFen.Sql.ColumnInfo> catalogsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> schemasColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> tablesViewsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> tablesColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> viewsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> tableColumnsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> viewColumnsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> proceduresColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> procedureParametersColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> keyColumnsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> foreignKeysColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> connectionPropsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> sqlInfoColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> queryStatsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> syncStatusColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> identityColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> indexesColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> optionsColumns;
+
+		private static INb<EvdeFen.Sql.ColumnInfo> informationColumns;
+
+		private static IOj tablesViewsColumnIndex;
+
+		private static INb<ExtraColumn> customTableColumns;
+
+		private static INb<ExtraColumn> customViewColumns;
+
+		private static INb<ExtraColumn> customTables;
+
+		private static INb<ExtraColumn> customViews;
+
+		private static INb<ExtraColumn> customTablesViews;
+
+		private static INb<ExtraColumn> customCatalogs;
+
+		private static object syncRoot = new object();
+
+		private string schemaPattern;
+
+		private string tablePattern;
+
+		private string columnPattern;
+
+		private string procedurePattern;
+
+		private Nb dataConnection;
+
+		private EvdeFen.Sql.IDataTypeExtension dataTypeExtension;
+
+		private static string foreignKeyNameFormat = "FK_{0}_{1}_REF_{2}_{3}";
+
+		private sealed class ExtraColumn
+		{
+			public string Name;
+			public string InfoKey;
+			public ExtraColumn(string name, string infoKey)
+			{
+				Name = name;
+				InfoKey = infoKey;
+			}
+			/// <summary>
+			/// Compares names only, and the info key is not part of the match.
+			/// </summary>
+			public bool NameEquals(ExtraColumn other)
+			{
+				bool equal = AL.tS(Name, other.Name);
+				if (equal)
+				{
+					return true;
+				}
+				return false;
+			}
+		}
+
+		/// <summary>
+		/// Only an Nb connection is kept. Most members below use it without a null check, so any
+		/// other connection type leaves them unusable.
+		/// </summary>
+		public KN(EvdeFen.Sql.IDataConnection connection) : base(connection, null)
+		{
+			bool isNb = connection is Nb;
+			if (isNb)
+			{
+				this.dataConnection = (Nb)connection;
+				this.dataTypeExtension = this.dataConnection.bf();
+			}
+		}
+		
+		public void SetConnection(EvdeFen.Sql.IDataConnection connection)
+		{
+			bool isNb = connection is Nb;
+			if (isNb)
+			{
+				this.dataConnection = (Nb)connection;
+			}
+		}
+
+		public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query)
+		{
+			EvdeFen.Sql.IQueryEvaluationResult result = new Km(query);
+			return result;
+		}
+
+		public EvdeFen.Sql.IDataConnection GetConnection()
+		{
+			EvdeFen.Sql.IDataConnection result = this.dataConnection;
+			return result;
+		}
+
+		public override EvdeFen.Sql.DbOption GetDbOption()
+		{
+			EvdeFen.Sql.DbOption result = this.dataConnection.bZ();
+			return result;
+		}
+
+		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
+		{
+			CP metadata;
+
+			bool condition = AL.tS("sys_catalogs", table);
+			if (condition)
+			{
+				metadata = this.GetCatalogsMetadata();
+			}
+			else
+			{
+				condition = AL.tS("sys_schemas", table);
+				if (condition)
+				{
+					metadata = this.GetSchemasMetadata();
+				}
+				else
+				{
+					condition = AL.tS("sys_tables", table);
+					if (condition)
+					{
+						metadata = this.GetTablesMetadata();
+					}
+					else
+					{
+						condition = AL.tS("sys_views", table);
+						if (condition)
+						{
+							metadata = this.GetViewsMetadata();
+						}
+						else
+						{
+							condition = AL.tS("sys_tablesviews", table);
+							if (condition)
+							{
+								metadata = this.GetTablesViewsMetadata();
+							}
+							else
+							{
+								condition = AL.tS("sys_tablecolumns", table);
+								if (condition)
+								{
+									metadata = this.GetTableColumnsMetadata();
+								}
+								else
+								{
+									condition = AL.tS("sys_viewcolumns", table);
+									if (condition)
+									{
+										metadata = this.GetViewColumnsMetadata();
+									}
+									else
+									{
+										condition = AL.tS("sys_procedures", table);
+										if (condition)
+										{
+											metadata = this.GetProceduresMetadata();
+										}
+										else
+										{
+											condition = AL.tS("sys_procedureparameters", table);
+											if (condition)
+											{
+												metadata = this.GetProcedureParametersMetadata();
+											}
+											else
+											{
+												condition = AL.tS("sys_keycolumns", table);
+												if (condition)
+												{
+													metadata = this.GetKeyColumnsMetadata();
+												}
+												else
+												{
+													condition = AL.tS("sys_foreignkeys", table);
+													if (condition)
+													{
+														metadata = this.GetForeignKeysMetadata();
+													}
+													else
+													{
+														// Both table names are accepted and share the same
+														// column layout.
+														condition = AL.tS("sys_connection_props", table) || AL.tS("sys_connection_properties", table);
+														if (condition)
+														{
+															metadata = this.GetConnectionPropsMetadata();
+														}
+														else
+														{
+															condition = AL.tS("sys_sqlinfo", table);
+															if (condition)
+															{
+																metadata = this.GetSqlInfoMetadata();
+															}
+															else
+															{
+																condition = AL.tS("sys_querystats", table);
+																if (condition)
+																{
+																	metadata = this.GetQueryStatsMetadata();
+																}
+																else
+																{
+																	condition = AL.tS("sys_syncstatus", table);
+																	if (condition)
+																	{
+																		metadata = this.GetSyncStatusMetadata();
+																	}
+																	else
+																	{
+																		condition = AL.tS("sys_identity", table);
+																		if (condition)
+																		{
+																			metadata = this.GetIdentityMetadata();
+																		}
+																		else
+																		{
+																			condition = AL.tS("sys_indexes", table);
+																			if (condition)
+																			{
+																				metadata = this.GetIndexesMetadata();
+																			}
+																			else
+																			{
+																				condition = AL.tS("sys_options", table);
+																				if (condition)
+																				{
+																					metadata = this.GetOptionsMetadata();
+																				}
+																				else
+																				{
+																					condition = AL.tS("sys_information", table);
+																					if (condition)
+																					{
+																						metadata = this.GetInformationMetadata();
+																					}
+																					else
+																					{
+																						// Any name not listed above is rejected, so a new
+																						// system table needs a branch both here and in
+																						// ExecuteQuery.
+																						throw new bA("", XI.u("The table [{0}] does not exist.", table));
+																					}
+																				}
+																			}
+																		}
+																	}
+																}
+															}
+														}
+													}
+												}
+											}
+										}
+									}
+								}
+							}
+						}
+					}
+				}
+			}
+
+			EvdeFen.Sql.ColumnInfo[] columns = metadata.A();
+			return columns;
+		}
+
+		public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows)
+		{
+			EvdeFen.Sql.SqlParser parser = query.GetQuery();
+			bool condition = parser.GetSelect() == null;
+			if (condition)
+			{
+				throw Nm.p(400, XI.u("Only SELECT queries can be executed on metadata tables."));
+			}
+			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
+			EvdeFen.Sql.SqlTable table = select.GetTable();
+			INq<string, CP> tableMetadata = new INq<string, CP>();
+			condition = table != null && !AL.fM(table.GetName());
+			if (condition)
+			{
+				EvdeFen.Sql.ColumnInfo[] columns = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
+				condition = !AL.fM(select.GetTableName());
+				if (condition)
+				{
+					// The metadata is keyed by the lower-cased table name as written in the query.
+					tableMetadata.tk(select.GetTableName().ToLower(), new CP(columns));
+				}
+				YI resolver = new YI(this.dataConnection);
+				resolver.m(parser, tableMetadata);
+				KP visitor = new KP(this.dataConnection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableMetadata);
+				select.Accept(visitor);
+			}
+			// When this check on maxRows holds, no rows are fetched at all. The resolver and
+			// visitor above have still run over the statement.
+			condition = PK.T(maxRows);
+			if (condition)
+			{
+				qg emptyResult = new qg(new INb<IrX>(), select, this.dataConnection, null);
+				return emptyResult;
+			}
+			string columnName = null;
+			string tableName = null;
+			string schemaName = null;
+			bool includePseudoColumns = false;
+			includePseudoColumns = AL.tH(this.GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
+			string catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
+			// Patterns are read with pattern matching on. When no pattern is found, the plain
+			// criteria value for the same column is used below instead.
+			this.schemaPattern = this.GetCriteriaValue(select, "SchemaName", parameters, true);
+			this.tablePattern = this.GetCriteriaValue(select, "TableName", parameters, true);
+			this.columnPattern = this.GetCriteriaValue(select, "ColumnName", parameters, true);
+			ItP buffer = new ItP();
+			condition = this.schemaPattern == null;
+			if (condition)
+			{
+				schemaName = this.GetCriteriaValue(select, "SchemaName", parameters);
+			}
+			else
+			{
+				// When the check on the pattern holds, null is passed down so the connection
+				// returns everything. The row methods then narrow the result by the pattern
+				// themselves. Otherwise the text gathered in buffer is used as an exact name.
+				schemaName = AL.WW(this.schemaPattern, buffer) ? null : buffer.ToString();
+			}
+
+			condition = this.tablePattern == null;
+			if (condition)
+			{
+				tableName = this.GetCriteriaValue(select, "TableName", parameters);
+			}
+			else
+			{
+				tableName = AL.WW(this.tablePattern, buffer) ? null : buffer.ToString();
+			}
+
+			condition = this.columnPattern == null;
+			if (condition)
+			{
+				columnName = this.GetCriteriaValue(select, "ColumnName", parameters);
+			}
+			else
+			{
+				columnName = AL.WW(this.columnPattern, buffer) ? null : buffer.ToString();
+			}
+
+			object criteriaValue = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
+			INb<IrX> rows = null;
+			// A WHERE clause that evaluates to null or false skips every branch, so rows stays
+			// null and an empty result is returned below. A query with no WHERE clause always
+			// fetches.
+			condition = select.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals(false));
+			if (!condition)
+			{
+				condition = AL.tS("sys_catalogs", select.GetTableName());
+				if (condition)
+				{
+					rows = this.GetCatalogRows(customCatalogs);
+				}
+				else
+				{
+					condition = AL.tS("sys_schemas", select.GetTableName());
+					if (condition)
+					{
+						rows = this.GetSchemaRows(catalogName);
+					}
+					else
+					{
+						condition = AL.tS("sys_tables", select.GetTableName());
+						if (condition)
+						{
+							string[] tableTypes = this.GetCriteriaValues(select, "TableType", parameters);
+							rows = this.GetTableRows(catalogName, schemaName, tableName, tableTypes, customTables);
+						}
+						else
+						{
+							condition = AL.tS("sys_views", select.GetTableName());
+							if (condition)
+							{
+								rows = this.GetViewRows(catalogName, schemaName, tableName, customViews);
+							}
+							else
+							{
+								condition = AL.tS("sys_tablesviews", select.GetTableName());
+								if (condition)
+								{
+									rows = this.GetTablesViewsRows(catalogName, schemaName, tableName);
+								}
+								else
+								{
+									condition = AL.tS("sys_tablecolumns", select.GetTableName());
+									if (condition)
+									{
+										string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
+										bool isKey = AL.tH(isKeyValue, false);
+										// Mode 3 keeps only key columns and loads them through the
+										// key path. Mode 1 loads through the general path with the
+										// options set in GetColumnRows.
+										rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, includePseudoColumns, customTableColumns);
+									}
+									else
+									{
+										condition = AL.tS("sys_viewcolumns", select.GetTableName());
+										if (condition)
+										{
+											string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
+											bool isKey = AL.tH(isKeyValue, false);
+											rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, includePseudoColumns, customViewColumns);
+										}
+										else
+										{
+											condition = AL.tS("sys_indexes", select.GetTableName());
+											if (condition)
+											{
+												rows = this.GetIndexRows(catalogName, schemaName, tableName);
+											}
+											else
+											{
+												condition = AL.tS("sys_procedures", select.GetTableName());
+												if (condition)
+												{
+													catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
+													schemaName = this.GetCriteriaValue(select, "SchemaName", parameters);
+													string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
+													string procedureType = this.GetCriteriaValue(select, "ProcedureType", parameters);
+													this.procedurePattern = procedureName;
+													procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+													rows = this.GetProcedureRows(catalogName, schemaName, procedureName, procedureType);
+												}
+												else
+												{
+													condition = AL.tS("sys_procedureparameters", select.GetTableName());
+													if (condition)
+													{
+														catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
+														schemaName = this.GetCriteriaValue(select, "SchemaName", parameters);
+														string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
+														string parameterName = this.GetCriteriaValue(select, "ColumnName", parameters);
+														this.procedurePattern = procedureName;
+														procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+														rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
+													}
+													else
+													{
+														condition = AL.tS("sys_keycolumns", select.GetTableName());
+														if (condition)
+														{
+															string isForeignKeyValue = this.GetCriteriaValue(select, "IsForeignKey", parameters);
+															bool isForeignKey = AL.tH(isForeignKeyValue, false);
+															// 2 returns primary-key rows followed by imported
+															// foreign keys, 3 returns primary keys only and 4
+															// returns foreign keys only. IsForeignKey is checked
+															// first, so it wins when both flags are true.
+															int keyType = 2;
+															condition = !isForeignKey;
+															if (condition)
+															{
+																string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
+																bool isKey = AL.tH(isKeyValue, false);
+																condition = isKey;
+																if (condition)
+																{
+																	keyType = 3;
+																}
+															}
+															else
+															{
+																keyType = 4;
+															}
+															rows = this.GetKeyColumnRows(catalogName, schemaName, tableName, columnName, keyType, includePseudoColumns, null);
+														}
+														else
+														{
+															condition = AL.tS("sys_foreignkeys", select.GetTableName());
+															if (condition)
+															{
+																// 5 lists imported foreign keys. Only the exact
+																// ForeignKeyType value FOREIGNKEY_TYPE_EXPORT
+																// switches to 6, which lists exported ones.
+																int keyType = 5;
+																string foreignKeyType = this.GetCriteriaValue(select, "ForeignKeyType", parameters);
+																condition = AL.tS("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																if (condition)
+																{
+																	keyType = 6;
+																}
+																rows = this.GetForeignKeyRows(catalogName, schemaName, tableName, columnName, keyType, includePseudoColumns, null);
+															}
+															else
+															{
+																condition = AL.tS("sys_connection_props", select.GetTableName()) || AL.tS("sys_connection_properties", select.GetTableName());
+																if (condition)
+																{
+																	CF properties = bEd.f();
+																	INb<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
+																	for (int index = 0; index < properties.B(); index++)
+																	{
+																		IrX property = properties.Y(index);
+																		string name = AL.MP(property.nX("PropertyName"));
+																		// These three properties are skipped, so their Value
+																		// column is never filled from the live connection.
+																		condition = ItW.I(name, "RTK") || ItW.I(name, "OAuthClientId") || ItW.I(name, "OAuthClientSecret");
+																		if (condition)
+																		{
+																			continue;
+																		}
+																		condition = propertyNames.Contains(name);
+																		if (condition)
+																		{
+																			properties.Y(index).yh("Value", this.dataConnection.GetConnectionProperty(name));
+																		}
+																	}
+																	for (int index = 0; index < propertyNames.f(); index++)
+																	{
+																		// Names are lower-cased before the prefix test. A
+																		// property named _PERSIST_Token therefore matches
+																		// and is listed as _persist_token.
+																		string name = propertyNames.FP(index).ToLower();
+																		condition = name.StartsWith("_persist_");
+																		if (condition)
+																		{
+																			// Matching here is by substring on the lower-cased
+																			// name, so any session property containing one of
+																			// these words is left out entirely.
+																			condition = name.Contains("rtk") || name.Contains("oauthclientid") || name.Contains("oauthclientsecret");
+																			if (condition)
+																			{
+																				continue;
+																			}
+																			// The first ten values follow the column order of
+																			// GetConnectionPropsMetadata. Those columns are
+																			// Name, ShortDescription, Type, Values, Default,
+																			// Category, Required, Value, IsSessionProperty and
+																			// IsSensitive.
+																			INb<string> sessionProperty = new INb<string>();
+																			sessionProperty.Add(name);
+																			sessionProperty.Add("This is a session property, used to save information about this connection.");
+																			sessionProperty.Add("String");
+																			sessionProperty.Add("");
+																			sessionProperty.Add("");
+																			sessionProperty.Add("Session");
+																			sessionProperty.Add("false");
+																			sessionProperty.Add(this.dataConnection.GetConnectionProperty(name));
+																			sessionProperty.Add("True");
+																			sessionProperty.Add("True");
+																			sessionProperty.Add(name);
+																			properties.B(sessionProperty.Q(), CF.U);
+																		}
+																	}
+																	properties.G();
+																	rows = properties.L();
+																}
+																else
+																{
+																	condition = AL.tS("sys_sqlinfo", select.GetTableName());
+																	if (condition)
+																	{
+																		rows = this.GetSqlInfoRows(select.GetCriteria(), this.dataConnection);
+																	}
+																	else
+																	{
+																		condition = AL.tS("sys_querystats", select.GetTableName());
+																		if (condition)
+																		{
+																			string id = this.GetCriteriaValue(select, "Id", parameters);
+																			string connectionId = this.GetCriteriaValue(select, "ConnectionId", parameters);
+																			rows = this.GetQueryStatsRows(connectionId, id);
+																		}
+																		else
+																		{
+																			condition = AL.tS("sys_syncstatus", select.GetTableName());
+																			if (condition)
+																			{
+																				string syncQuery = this.GetCriteriaValue(select, "Query", parameters);
+																				rows = this.GetSyncStatusRows(syncQuery);
+																			}
+																			else
+																			{
+																				condition = AL.tS("sys_identity", select.GetTableName());
+																				if (condition)
+																				{
+																					rows = this.GetIdentityRows();
+																				}
+																				else
+																				{
+																					condition = AL.tS("sys_options", select.GetTableName());
+																					if (condition)
+																					{
+																						rows = GetOptionRows(select.GetCriteria());
+																					}
+																					else
+																					{
+																						condition = AL.tS("sys_information", select.GetTableName());
+																						if (condition)
+																						{
+																							rows = this.GetInformationRows();
+																						}
+																					}
+																				}
+																			}
+																		}
+																	}
+																}
+															}
+														}
+													}
+												}
+											}
+										}
+									}
+								}
+							}
+						}
+					}
+				}
+			}
+
+			// Rows is null when the criteria ruled everything out or the table name matched no
+			// branch; either way the caller gets an empty result, not an error.
+			qg result = new qg(rows ?? new INb<IrX>(), select, this.dataConnection, null);
+			return result;
+		}
+
+		private INb<IrX> GetCatalogRows(INb<ExtraColumn> extraColumns)
+		{
+			EvdeFen.Sql.CatalogInfo[] catalogs = null;
+			try
+			{
+				catalogs = this.dataConnection.Q();
+			}
+			catch (System.Exception ex)
+			{
+				throw new bA("GetSchemas", AL.QK(ex), ex);
+			}
+
+			INb<IrX> rows = new INb<IrX>();
+			bool condition = catalogs != null;
+			if (condition)
+			{
+				foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
+				{
+					IrX row = OY.G();
+					row.yh("CatalogName", catalog.GetCatalogName());
+					condition = extraColumns != null;
+					if (condition)
+					{
+						foreach (ExtraColumn extraColumn in extraColumns)
+						{
+							row.yh(extraColumn.Name, catalog.GetExtraInfo(extraColumn.InfoKey));
+						}
+					}
+					rows.Add(row);
+				}
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetSchemaRows(string catalogName)
+		{
+			EvdeFen.Sql.SchemaInfo[] schemas = null;
+			try
+			{
+				schemas = this.dataConnection.E(catalogName);
+			}
+			catch (System.Exception ex)
+			{
+				throw new bA("GetCatalogs", AL.QK(ex), ex);
+			}
+
+			INb<IrX> rows = new INb<IrX>();
+			bool condition = schemas != null;
+			if (condition)
+			{
+				foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
+				{
+					IrX row = OY.G();
+					row.yh("CatalogName", schema.GetCatalogName());
+					row.yh("SchemaName", schema.GetSchemaName());
+					rows.Add(row);
+				}
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetTableRows(string catalog, string schema, string table, string[] tableTypes, INb<ExtraColumn> extraColumns)
+		{
+			Pr options = new Pr();
+			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
+			options.o = false;
+			options.k = gVj.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
+			tV tables;
+			bool condition;
+			try
+			{
+				condition = gVj.G.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) == null;
+				if (condition)
+				{
+					tables = this.dataConnection.l(catalog, schema, table, tableTypes, options);
+				}
+				else
+				{
+					tables = this.dataConnection.w(catalog, schema, table, tableTypes, options);
+				}
+			}
+			catch (System.Exception ex)
+			{
+				throw new bA("", AL.QK(ex), ex);
+			}
+
+			// The pattern filter runs only when a pattern was given and the same check holds that
+			// made ExecuteQuery pass a null name. That way, an unfiltered fetch is always narrowed
+			// here.
+			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				tables.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			if (!condition)
+			{
+				tables.j(5, this.tablePattern, "TableName");
+			}
+			INb<IrX> rows = new INb<IrX>();
+			for (int i = 0; i < tables.B(); i++)
+			{
+				IrX row = OY.G();
+				EvdeFen.Sql.TableInfo info = tables.j(i);
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("TableName", info.GetTableName());
+				row.yh("TableType", info.GetTableType());
+				row.yh("Description", info.GetRemark());
+				condition = extraColumns != null;
+				if (condition)
+				{
+					foreach (ExtraColumn extraColumn in extraColumns)
+					{
+						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+					}
+				}
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetIdentityRows()
+		{
+			// Describes the outcome of the last write. With no stored result, the table is empty.
+			Lq lastResult = this.dataConnection.ii();
+			INb<IrX> rows = new INb<IrX>();
+			bool condition = lastResult != null;
+			if (condition)
+			{
+				// This holds the first key column of the written table, or an empty string when
+				// there is none.
+				string keyColumn = f(lastResult.N(), this.dataConnection);
+				INb<IrX> entries = lastResult.u();
+				string batch = lastResult.Q();
+				EvdeFen.Sql.SqlParser statement = lastResult.D();
+				string operation = "UNKNOWN";
+				condition = statement != null;
+				if (condition)
+				{
+					condition = statement.GetStatementType() == EvdeFen.Sql.StatementType.INSERT;
+					if (condition)
+					{
+						operation = "INSERTED";
+					}
+					else
+					{
+						condition = statement.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE;
+						if (condition)
+						{
+							operation = "UPDATED";
+						}
+						else
+						{
+							condition = statement.GetStatementType() == EvdeFen.Sql.StatementType.DELETE;
+							if (condition)
+							{
+								operation = "DELETED";
+							}
+							else
+							{
+								condition = statement.GetStatementType() == EvdeFen.Sql.StatementType.UPSERT;
+								if (condition)
+								{
+									operation = "UPSERTED";
+								}
+							}
+						}
+					}
+				}
+
+
+				condition = entries != null;
+				if (condition)
+				{
+					foreach (IrX entry in entries)
+					{
+						IrX row = OY.G();
+						// Without a key column, the entry's own Id field is read.
+						row.yh("Id", entry.nX(AL.fM(keyColumn) ? "Id" : keyColumn));
+						row.yh("Batch", batch);
+						row.yh("Operation", operation);
+						// A Message is only set for a failed entry with a non-empty error message.
+						// It is FAILED when there is no status code, and otherwise code:message,
+						// for example 404:Not found.
+						condition = !AL.tH(entry.nX("Success"), false);
+						if (condition)
+						{
+							string errorMessage = entry.nX("ErrorMessage");
+							string errorStatusCode = entry.nX("ErrorStatusCode");
+							condition = !AL.fM(errorMessage);
+							if (condition)
+							{
+								string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+								row.yh("Message", message);
+							}
+						}
+						rows.Add(row);
+					}
+				}
+				else
+				{
+					// When no entries are held in memory, they are read from the cached
+					// LastResultInfo set. If that set cannot be opened, the result is empty.
+					mH cache = this.dataConnection.L();
+					EvdeFen.Sql.IResultSet resultSet;
+					CP metadata;
+					try
+					{
+						resultSet = cache.A("LastResultInfo");
+						metadata = new CP(resultSet.GetMetadata());
+					}
+					catch (System.Exception)
+					{
+						return rows;
+					}
+					try
+					{
+						int successIndex = metadata.u("Success", null);
+						int statusCodeIndex = metadata.u("ErrorStatusCode", null);
+						int messageIndex = metadata.u("ErrorMessage", null);
+						// -1 means no key column, and then the Id cell is left unset.
+						int keyIndex = AL.fM(keyColumn) ? -1 : metadata.u(keyColumn, null);
+						while (resultSet.Next())
+						{
+							IrX row = OY.G();
+							condition = keyIndex > -1;
+							if (condition)
+							{
+								row.yh("Id", (string)resultSet.GetValue(keyIndex, 16));
+							}
+							row.yh("Batch", batch);
+							row.yh("Operation", operation);
+							condition = !((bool)resultSet.GetValue(successIndex, 3));
+							if (condition)
+							{
+								string errorMessage = (string)resultSet.GetValue(messageIndex, 16);
+								string errorStatusCode = (string)resultSet.GetValue(statusCodeIndex, 16);
+								condition = !AL.fM(errorMessage);
+								if (condition)
+								{
+									string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+									row.yh("Message", message);
+								}
+							}
+							rows.Add(row);
+						}
+					}
+					finally
+					{
+						// A failure while closing is ignored, so it cannot hide the rows already
+						// built or an earlier exception.
+						try
+						{
+							resultSet.Close();
+						}
+						catch (System.Exception)
+						{
+						}
+					}
+				}
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetIndexRows(string catalog, string schema, string table)
+		{
+			YF indexes = null;
+			indexes = this.dataConnection.mg(catalog, schema, table);
+			INb<IrX> rows = new INb<IrX>();
+			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				indexes.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			if (!condition)
+			{
+				indexes.j(5, this.tablePattern, "TableName");
+			}
+			for (int i = 0; i < indexes.B(); i++)
+			{
+				EvdeFen.Sql.IndexInfo info = indexes.u(i);
+				IrX row = OY.G();
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("TableName", info.GetTableName());
+				row.yh("IndexName", info.GetIndexName());
+				row.yh("ColumnName", info.GetColumnName());
+				row.yh("IsUnique", string.Concat(info.GetIsUnique()));
+				row.yh("IsPrimary", string.Concat(info.GetIsprimary()));
+				row.yh("Type", string.Concat(info.GetType()));
+				row.yh("SortOrder", info.GetSortOrder());
+				row.yh("Ordinal_Position", string.Concat(info.GetOrdinal()));
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetViewRows(string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
+		{
+			tV views = this.dataConnection.r(catalog, schema, table);
+			INb<IrX> rows = new INb<IrX>();
+			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				views.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			if (!condition)
+			{
+				views.j(5, this.tablePattern, "TableName");
+			}
+			for (int i = 0; i < views.B(); i++)
+			{
+				IrX row = OY.G();
+				EvdeFen.Sql.TableInfo info = views.j(i);
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("TableName", info.GetTableName());
+				row.yh("TableType", info.GetTableType());
+				row.yh("Description", info.GetRemark());
+				row.yh("IsUpdateable", IsUpdateable(info, "VIEW"));
+				condition = extraColumns != null;
+				if (condition)
+				{
+					foreach (ExtraColumn extraColumn in extraColumns)
+					{
+						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+					}
+				}
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetTablesViewsRows(string catalog, string schema, string table)
+		{
+			tV tables = this.dataConnection.g(catalog, schema, table, false);
+			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				tables.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			if (!condition)
+			{
+				tables.j(5, this.tablePattern, "TableName");
+			}
+			condition = this.dataConnection.ev(EvdeFen.Sql.DbOptions.SortTables, true);
+			if (condition)
+			{
+				tables.G();
+			}
+			INb<IrX> rows = new INb<IrX>();
+			for (int i = 0; i < tables.B(); i++)
+			{
+				// tablesViewsColumnIndex is only set inside GetTablesViewsMetadata. ExecuteQuery
+				// reaches this through GetColumns for a named table, which builds the index before
+				// any row is made.
+				IOH values = new IOH(tablesViewsColumnIndex.o());
+				EvdeFen.Sql.TableInfo info = tables.j(i);
+				values.Add(info.GetCatalogName());
+				values.Add(info.GetSchemaName());
+				values.Add(info.GetTableName());
+				values.Add(info.GetTableType());
+				values.Add(info.GetRemark());
+				// A TABLE row fills the customTables extras and leaves the customViews extras
+				// null. Any other type does the reverse, so every row keeps the same width.
+				values.Add(IsUpdateable(info, null));
+				bool isTable = AL.tS("TABLE", info.GetTableType());
+				condition = customTables != null;
+				if (condition)
+				{
+					foreach (ExtraColumn extraColumn in customTables)
+					{
+						condition = isTable;
+						if (condition)
+						{
+							values.Add(info.GetExtraInfo(extraColumn.InfoKey));
+						}
+						else
+						{
+							values.Add(null);
+						}
+					}
+				}
+				condition = customViews != null;
+				if (condition)
+				{
+					foreach (ExtraColumn extraColumn in customViews)
+					{
+						condition = isTable;
+						if (condition)
+						{
+							values.Add(null);
+						}
+						else
+						{
+							values.Add(info.GetExtraInfo(extraColumn.InfoKey));
+						}
+					}
+				}
+				// Each value goes in by position against tablesViewsColumnIndex, so the order of
+				// the Add calls above must match the column order built in GetTablesViewsMetadata.
+				// That order is six fixed columns, then every customTables extra, then every
+				// customViews extra. With 2 table extras and 1 view extra, each row carries 9
+				// values.
+				IrX row = new IrH(new IKq("", new IrP(false, tablesViewsColumnIndex, values, null)), true);
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		{
+			CP columns = new CP();
+			bool condition = mode >= 2;
+			if (condition)
+			{
+				try
+				{
+					columns = this.dataConnection.mv(catalog, schema, table);
+				}
+				catch (System.Exception ex)
+				{
+					// Load failures are reported to the connection and not thrown, so the query
+					// returns no rows instead of failing.
+					this.dataConnection.ek(VVO.Y(ex), 1);
+				}
+			}
+			else
+			{
+				Pq options = new Pq();
+				options.P = true;
+				options.R = false;
+				options.Q = true;
+				condition = this.dataConnection.eP("ShowAPICallColumn", false);
+				if (condition)
+				{
+					options.n = true;
+				}
+				try
+				{
+					EvdeFen.Sql.ColumnInfo[] list = this.dataConnection.J(catalog, schema, table, options);
+					columns = new CP(list);
+				}
+				catch (System.Exception ex)
+				{
+					this.dataConnection.ek(VVO.Y(ex), 1);
+				}
+			}
+			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				columns.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			if (!condition)
+			{
+				columns.j(5, this.tablePattern, "TableName");
+			}
+			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			if (!condition)
+			{
+				columns.j(5, this.columnPattern, "ColumnName");
+			}
+			string pseudoColumnsProperty = this.dataConnection.GetConnectionProperty("PseudoColumns");
+			INb<KX> pseudoColumns = KC.C(pseudoColumnsProperty, table);
+			INb<IrX> rows = new INb<IrX>();
+			for (int i = 0; i < columns.B(); i++)
+			{
+				IrX row = OY.G();
+				EvdeFen.Sql.ColumnInfo info = columns.N(i);
+				bool isPseudoColumn = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
+				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
+				// pseudo columns are dropped unless the PseudoColumns connection property lists
+				// them for this table.
+				condition = includePseudoColumns;
+				if (condition)
+				{
+					condition = !isPseudoColumn;
+					if (condition)
+					{
+						continue;
+					}
+				}
+				else
+				{
+					condition = isPseudoColumn && !KC.p(pseudoColumns, info.GetColumnName());
+					if (condition)
+					{
+						continue;
+					}
+				}
+				condition = mode == 3;
+				if (condition)
+				{
+					// In key mode, a column that fails the key test on the loaded list is skipped,
+					// even if it passed the pattern filters.
+					condition = !columns.Jm(i);
+					if (condition)
+					{
+						continue;
+					}
+				}
+				// A plain ColumnName criterion is applied after the pattern filters, so a row must
+				// satisfy both.
+				condition = column != null;
+				if (condition)
+				{
+					condition = !AL.tS(column, columns.f(i));
+					if (condition)
+					{
+						continue;
+					}
+				}
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("TableName", info.GetTableName());
+				row.yh("ColumnName", info.GetColumnName());
+				int dataType = info.GetDataType();
+				row.yh("DataType", string.Concat(dataType));
+				string dataTypeName = null;
+				condition = this.dataTypeExtension != null;
+				if (condition)
+				{
+					dataTypeName = this.dataTypeExtension.GetDataTypeName(info);
+				}
+				// The extension name is preferred. The type-code mapping is used when there is no
+				// extension or it returns an empty name.
+				condition = AL.fM(dataTypeName);
+				if (condition)
+				{
+					dataTypeName = dm.tz(dataType);
+				}
+				row.yh("DataTypeName", dataTypeName);
+				// A size, scale or precision of -1 means unknown, and the cell is left unset
+				// rather than written as -1.
+				condition = info.GetColumnSize() > -1;
+				if (condition)
+				{
+					row.yh("Length", string.Concat(info.GetColumnSize()));
+				}
+				condition = info.GetScale() > -1;
+				if (condition)
+				{
+					row.yh("NumericScale", string.Concat(info.GetScale()));
+				}
+				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
+				row.yh("Description", info.GetDescription());
+				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
+				row.yh("IsAutoIncrement", string.Concat(info.GetIsAutoIncrement()));
+				row.yh("IsGeneratedColumn", string.Concat(info.GetIsDbGenerated()));
+				row.yh("IsOwnedByDb", string.Concat(info.GetIsOwnedByDB()));
+				row.yh("IsReadOnly", string.Concat(info.GetIsReadonly()));
+				row.yh("IsKey", string.Concat(info.GetIsKey()));
+				condition = info.GetIsKey();
+				if (condition)
+				{
+					row.yh("PrimaryKeyName", info.GetExtraInfo("PrimaryKeyName"));
+				}
+				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				row.yh("IsArray", isArray ? "true" : "false");
+				row.yh("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+				condition = info.GetPrecision() > -1;
+				if (condition)
+				{
+					row.yh("NumericPrecision", string.Concat(info.GetPrecision()));
+				}
+				condition = extraColumns != null;
+				if (condition)
+				{
+					foreach (ExtraColumn extraColumn in extraColumns)
+					{
+						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+					}
+				}
+				row.yh("IsHidden", string.Concat(info.GetIsHidden()));
+				// Key mode overwrites IsKey with true and adds IsForeignKey false, matching the
+				// shape of the sys_keycolumns rows.
+				if (mode == 3)
+				{
+					row.yh("IsKey", "true");
+					row.yh("IsForeignKey", "false");
+				}
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		{
+			bool condition = keyType == 4;
+			if (condition)
+			{
+				INb<IrX> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
+				return result;
+			}
+			else
+			{
+				condition = keyType == 3;
+				if (condition)
+				{
+					INb<IrX> result = this.GetPrimaryKeyRows(catalog, schema, table);
+					return result;
+				}
+				else
+				{
+					// Primary-key rows come first and foreign-key rows are appended after them.
+					INb<IrX> rows = this.GetPrimaryKeyRows(catalog, schema, table);
+					rows.N(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
+					return rows;
+				}
+			}
+		}
+
+		private INb<IrX> GetPrimaryKeyRows(string catalog, string schema, string table)
+		{
+			CP columns = this.dataConnection.mv(catalog, schema, table);
+			CP keyColumns = new CP();
+			EvdeFen.Sql.ColumnInfo[] list = columns.A();
+			for (int i = 0; i < list.Length; i++)
+			{
+				EvdeFen.Sql.ColumnInfo info = list[i];
+				bool condition = info.GetIsKey();
+				if (condition)
+				{
+					keyColumns.E(info);
+				}
+			}
+			INb<IrX> result = ToPrimaryKeyRows(keyColumns.A());
+			return result;
+		}
+
+		private INb<IrX> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		{
+			EvdeFen.Sql.ForeignKeyInfo[] foreignKeys = new EvdeFen.Sql.ForeignKeyInfo[0];
+			bool condition = keyType == 6;
+			if (condition)
+			{
+				try
+				{
+					foreignKeys = this.dataConnection.P(catalog, schema, table, 2);
+				}
+				catch (System.Exception ex)
+				{
+					this.dataConnection.ek(VVO.Y(ex), 1);
+				}
+				// Failures are reported and not thrown, so an empty array still produces a valid,
+				// empty result.
+				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
+			}
+			else
+			{
+				try
+				{
+					foreignKeys = this.dataConnection.P(catalog, schema, table, 1);
+				}
+				catch (System.Exception ex)
+				{
+					this.dataConnection.ek(VVO.Y(ex), 1);
+				}
+				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
+			}
+		}
+
+		private INb<IrX> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
+		{
+			Or procedures = this.dataConnection.a(catalog, schema, procedure, false);
+			// The schema pattern read at the start of ExecuteQuery still applies here.
+			// ProcedureName is read without pattern matching and then treated as the pattern.
+			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				procedures.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			if (!condition)
+			{
+				procedures.j(5, this.procedurePattern, "ProcedureName");
+			}
+			condition = !AL.fM(procedureType);
+			if (condition)
+			{
+				procedures.j(5, procedureType, "ProcedureType");
+			}
+			INb<IrX> rows = new INb<IrX>();
+			for (int i = 0; i < procedures.B(); i++)
+			{
+				IrX row = OY.G();
+				EvdeFen.Sql.SpInfo info = procedures.Q(i);
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("ProcedureName", info.GetProcedureName());
+				row.yh("Description", info.GetDescription());
+				row.yh("ProcedureType", info.GetProcedureType());
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
+		{
+			Oq procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
+			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			if (!condition)
+			{
+				procedureParameters.j(5, this.schemaPattern, "SchemaName");
+			}
+			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			if (!condition)
+			{
+				procedureParameters.j(5, this.procedurePattern, "ProcedureName");
+			}
+			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			if (!condition)
+			{
+				procedureParameters.j(5, this.columnPattern, "ColumnName");
+			}
+			// A plain parameter name criterion is applied after the column pattern, so both must
+			// match.
+			condition = !AL.fM(parameterName);
+			if (condition)
+			{
+				procedureParameters.j(5, parameterName, "ColumnName");
+			}
+			INb<IrX> rows = new INb<IrX>();
+			for (int i = 0; i < procedureParameters.B(); i++)
+			{
+				IrX row = OY.G();
+				EvdeFen.Sql.SpParameterInfo info = procedureParameters.x(i);
+				row.yh("CatalogName", info.GetCatalogName());
+				row.yh("SchemaName", info.GetSchemaName());
+				row.yh("ProcedureName", info.GetProcedureName());
+				row.yh("ColumnName", info.GetParameterName());
+				row.yh("Direction", string.Concat(info.GetParamType()));
+				row.yh("DataType", string.Concat(info.GetDataType()));
+				row.yh("DataTypeName", info.GetDataTypeName());
+				row.yh("NumericPrecision", string.Concat(info.GetPrecision()));
+				row.yh("Length", string.Concat(info.GetColumnSize()));
+				row.yh("NumbericScale", string.Concat(info.GetScale()));
+				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
+				row.yh("IsRequired", string.Concat(info.GetIsRequired()));
+				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				row.yh("IsArray", isArray ? "true" : "false");
+				row.yh("Description", info.GetDescription());
+				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetQueryStatsRows(string connectionId, string id)
+		{
+			INb<IrX> rows = new INb<IrX>();
+			OI[] stats = OE.r(connectionId, id);
+			foreach (OI entry in stats)
+			{
+				rows.Add(ToQueryStatsRow(entry));
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> GetSyncStatusRows(string query)
+		{
+			INb<IrX> rows = new INb<IrX>();
+			EvdeFen.Sql.SqlReplicateStatement replicate = null;
+			// With no Query criterion, replicate stays null and the status for all replications is
+			// listed.
+			bool condition = !AL.fM(query);
+			if (condition)
+			{
+				replicate = EvdeFen.Sql.SqlParser.Parse(query).GetReplicate();
+			}
+			Og status = Og.N(this.dataConnection, this.dataConnection.yZ());
+			status.I(replicate);
+			while (status.Q())
+			{
+				IrX row = OY.G();
+				row.yh("ReplicateId", status.K());
+				row.yh("Query", status.C());
+				row.yh("Source", status.L());
+				row.yh("Destination", status.Y());
+				row.yh("Other", status.u());
+				condition = status.B() != null;
+				if (condition)
+				{
+					// Unset times, info and status are left out of the row, not written as empty
+					// strings.
+					row.yh("LastModTime", status.B().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+				}
+				condition = status.H() != null;
+				if (condition)
+				{
+					row.yh("LastRunTime", status.H().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+				}
+				row.yh("AffectedRows", string.Concat(status.T()));
+				condition = status.x() != null;
+				if (condition)
+				{
+					row.yh("Info", status.x());
+				}
+				condition = status.E() != null;
+				if (condition)
+				{
+					row.yh("Status", status.E());
+				}
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private static IrX ToQueryStatsRow(OI stats)
+		{
+			IrX row = OY.G();
+			row.yh("Id", stats.P);
+			row.yh("ConnectionId", stats.x);
+			row.yh("Sql", stats.l);
+			row.yh("IsRunning", stats.F ? "true" : "false");
+			// A missing start time is written as null.
+			row.yh("StartTime", stats.A == null ? null : stats.A.yj("yyyy-MM-dd HH:mm:ss"));
+			row.yh("AffectedRows", string.Concat(stats.bgj));
+			IrX result = row;
+			return result;
+		}
+
+		private CP GetCatalogsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = catalogsColumns == null;
+				if (condition)
+				{
+					catalogsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					catalogsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					EnsureCustomCatalogs();
+					condition = customCatalogs != null;
+					if (condition)
+					{
+						foreach (ExtraColumn extraColumn in customCatalogs)
+						{
+							catalogsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_catalogs", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+						}
+					}
+				}
+			}
+			CP result = new CP(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetSchemasMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = schemasColumns == null;
+				if (condition)
+				{
+					schemasColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					schemasColumns.Add(KC.w("EvdeFen", "Exchange", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					schemasColumns.Add(KC.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetTablesViewsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = tablesViewsColumns == null;
+				if (condition)
+				{
+					tablesViewsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					// Table extras come before view extras, and GetTablesViewsRows adds its values
+					// in that same order. Reordering one side without the other shifts every extra
+					// column.
+					customTablesViews = MergeTablesViewsColumns();
+					condition = customTablesViews != null;
+					if (condition)
+					{
+						foreach (ExtraColumn extraColumn in customTablesViews)
+						{
+							tablesViewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tablesviews", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+						}
+					}
+					// Keys are lower-cased column names mapped to their position. Position i runs
+					// over every column added above, extras included, because ordinal counted all
+					// of them.
+					tablesViewsColumnIndex = new IOj();
+					for (int i = 0; i < ordinal; i++)
+					{
+						tablesViewsColumnIndex.j(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
+					}
+				}
+			}
+			CP result = new CP(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetTablesMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = tablesColumns == null;
+				if (condition)
+				{
+					tablesColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					// Only Description here is built with the value true in this argument, unlike
+					// every other column.
+					tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
+					EnsureCustomTables();
+					condition = customTables != null;
+					if (condition)
+					{
+						foreach (ExtraColumn extraColumn in customTables)
+						{
+							tablesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_tables", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+						}
+					}
+				}
+			}
+			CP result = new CP(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetViewsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = viewsColumns == null;
+				if (condition)
+				{
+					viewsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					EnsureCustomViews();
+					condition = customViews != null;
+					if (condition)
+					{
+						foreach (ExtraColumn extraColumn in customViews)
+						{
+							viewsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_views", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+						}
+					}
+				}
+			}
+			CP result = new CP(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetInformationMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = informationColumns == null;
+				if (condition)
+				{
+					informationColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetTableColumnsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = tableColumnsColumns == null;
+				if (condition)
+				{
+					tableColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					EnsureCustomTableColumns();
+					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
+				}
+			}
+			CP result = new CP(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetViewColumnsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = viewColumnsColumns == null;
+				if (condition)
+				{
+					viewColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					EnsureCustomViewColumns();
+					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
+				}
+			}
+			CP result = new CP(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private static void AddColumnsMetadata(INb<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
+		{
+			int ordinal = 0;
+			list.Add(KC.w(catalog, schema, table, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(KC.w(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			IOj extraInfo = new IOj();
+			extraInfo.j("IsPseudoColumn", "true");
+			// Only this column carries IsPseudoColumn extra info, so row filtering in
+			// GetColumnRows treats it as a pseudo column.
+			list.Add(KC.U(catalog, schema, table, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
+			bool condition = extraColumns != null;
+			if (condition)
+			{
+				foreach (ExtraColumn extraColumn in extraColumns)
+				{
+					list.Add(KC.w(catalog, schema, table, extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+		}
+
+		private CP GetIdentityMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = identityColumns == null;
+				if (condition)
+				{
+					identityColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					identityColumns.Add(KC.w("EvdeFen", "Exchange", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(KC.w("EvdeFen", "Exchange", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(KC.w("EvdeFen", "Exchange", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(KC.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetIndexesMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = indexesColumns == null;
+				if (condition)
+				{
+					indexesColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetProceduresMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = proceduresColumns == null;
+				if (condition)
+				{
+					proceduresColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetProcedureParametersMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = procedureParametersColumns == null;
+				if (condition)
+				{
+					procedureParametersColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetKeyColumnsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = keyColumnsColumns == null;
+				if (condition)
+				{
+					keyColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetForeignKeysMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = foreignKeysColumns == null;
+				if (condition)
+				{
+					foreignKeysColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetConnectionPropsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = connectionPropsColumns == null;
+				if (condition)
+				{
+					connectionPropsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetSqlInfoMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = sqlInfoColumns == null;
+				if (condition)
+				{
+					sqlInfoColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					sqlInfoColumns.Add(KC.w("EvdeFen", "Exchange", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					sqlInfoColumns.Add(KC.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetQueryStatsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = queryStatsColumns == null;
+				if (condition)
+				{
+					queryStatsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetSyncStatusMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = syncStatusColumns == null;
+				if (condition)
+				{
+					syncStatusColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(KC.w("EvdeFen", "Exchange", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				}
+			}
+
+			CP result = new CP(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		private CP GetOptionsMetadata()
+		{
+			lock (syncRoot)
+			{
+				bool condition = optionsColumns == null;
+				if (condition)
+				{
+					optionsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					int ordinal = 0;
+					optionsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					optionsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				}
+			}
+			CP result = new CP(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return result;
+		}
+
+		/// <summary>
+		/// Returns the name of the first key column of the table. It returns an empty string when
+		/// the table is null, has no key column or its columns cannot be read.
+		/// </summary>
+		public static string f(EvdeFen.Sql.SqlTable table, EvdeFen.Sql.IDataConnection connection)
+		{
+			string keyColumn = "";
+			try
+			{
+				bool condition = table != null;
+				if (condition)
+				{
+					EvdeFen.Sql.ColumnInfo[] columns = connection.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
+					foreach (EvdeFen.Sql.ColumnInfo column in columns)
+					{
+						condition = column.GetIsKey();
+						if (condition)
+						{
+							keyColumn = column.GetColumnName();
+							break;
+						}
+					}
+				}
+			}
+			catch (System.Exception)
+			{
+			}
+			string result = keyColumn;
+			return result;
+		}
+
+		/// <summary>
+		/// Each config entry has the form name=infoKey, for example Owner=owner_id. A missing
+		/// config gives an empty list, never null. Trailing tokens throw, and entries with an empty
+		/// side are skipped.
+		/// </summary>
+		private static INb<ExtraColumn> ParseExtraColumns(EvdeFen.Sql.DbOptions option)
+		{
+			string[] values = gVj.G.GetConfigAsStringArray(option);
+			bool condition = values == null;
+			if (condition)
+			{
+				INb<ExtraColumn> empty = new INb<ExtraColumn>();
+				return empty;
+			}
+			else
+			{
+				INb<ExtraColumn> extraColumns = new INb<ExtraColumn>();
+				foreach (string value in values)
+				{
+					EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(value);
+					try
+					{
+						string name = tokenizer.NextToken().Value;
+						tokenizer.EnsureNextToken("=");
+						string infoKey = tokenizer.NextToken().Value;
+						condition = !tokenizer.EOF();
+						if (condition)
+						{
+							throw new bA("ParseReference", XI.u("CustomizedSysTableOrViewColumns value is invalid."));
+						}
+						condition = AL.fM(name) || AL.fM(infoKey);
+						if (condition)
+						{
+							continue;
+						}
+						extraColumns.Add(new ExtraColumn(name, infoKey));
+					}
+					catch (System.Exception ex)
+					{
+						throw new bA("", AL.QK(ex), ex);
+					}
+				}
+				return extraColumns;
+			}
+		}
+
+		private INb<IrX> ToForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignKeys, string foreignKeyType)
+		{
+			INb<IrX> rows = new INb<IrX>();
+			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
+			{
+				IrX row = OY.G();
+				row.yh("CatalogName", foreignKey.GetFkCatalogName());
+				row.yh("SchemaName", foreignKey.GetFkSchemaName());
+				row.yh("TableName", foreignKey.GetFkTableName());
+				row.yh("ColumnName", foreignKey.GetFkColumnName());
+				row.yh("IsKey", "false");
+				row.yh("IsForeignKey", "true");
+				row.yh("PrimaryKeyName", foreignKey.GetPkName());
+				row.yh("ForeignKeyName", foreignKey.GetFkName());
+				string referencedCatalog = foreignKey.GetPkCatalogName();
+				// A missing referenced catalog or schema falls back to the current connection's
+				// catalog or schema.
+				row.yh("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : this.dataConnection.GetCatalogName());
+				string referencedSchema = foreignKey.GetPkSchemaName();
+				row.yh("ReferencedSchemaName", referencedSchema != null ? referencedSchema : this.dataConnection.GetSchemaName());
+				row.yh("ReferencedTableName", foreignKey.GetPkTableName());
+				row.yh("ReferencedColumnName", foreignKey.GetPkColumnName());
+				row.yh("ForeignKeyType", foreignKeyType);
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private static INb<IrX> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
+		{
+			INb<IrX> rows = new INb<IrX>();
+			foreach (EvdeFen.Sql.ColumnInfo column in columns)
+			{
+				IrX row = OY.G();
+				row.yh("CatalogName", column.GetCatalogName());
+				row.yh("SchemaName", column.GetSchemaName());
+				row.yh("TableName", column.GetTableName());
+				row.yh("ColumnName", column.GetColumnName());
+				row.yh("IsKey", "true");
+				row.yh("IsForeignKey", "false");
+				string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
+				bool condition = !AL.fM(primaryKeyName);
+				if (condition)
+				{
+					row.yh("PrimaryKeyName", primaryKeyName);
+				}
+				rows.Add(row);
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		/// <summary>
+		/// Only LIKE and = are handled, and any other operator matches nothing. Rows whose cell is
+		/// null are always dropped.
+		/// </summary>
+		private static INb<IrX> FilterRows(string columnName, string op, string value, INb<IrX> rows)
+		{
+			INb<IrX> filtered = new INb<IrX>();
+			foreach (IrX row in rows)
+			{
+				string cell = row.nX(columnName);
+				bool condition = cell != null;
+				if (condition)
+				{
+					bool matched = false;
+					condition = ItW.I(op, "LIKE");
+					if (condition)
+					{
+						matched = Am.H(cell, AL.MJ(value));
+					}
+					else
+					{
+						condition = op.Equals("=");
+						if (condition)
+						{
+							matched = ItW.I(cell, value);
+						}
+					}
+					condition = matched;
+					if (condition)
+					{
+						filtered.Add(row);
+					}
+				}
+			}
+			INb<IrX> result = filtered;
+			return result;
+		}
+
+		private INb<IrX> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, Nb connection)
+		{
+			INb<IrX> rows = this.BuildSqlInfoRows(connection);
+			// Only a single column-to-value comparison is applied. Any other WHERE shape returns
+			// all rows unfiltered.
+			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
+			if (condition)
+			{
+				EvdeFen.Sql.SqlCriteria comparison = (EvdeFen.Sql.SqlCriteria)criteria;
+				condition = comparison.GetLeft() is EvdeFen.Sql.SqlGeneralColumn && comparison.GetOperatorAsString() != null && comparison.GetRight() != null;
+				if (condition)
+				{
+					try
+					{
+						INb<IrX> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						return filtered;
+					}
+					catch (System.Exception ex)
+					{
+						throw new bA("", VVO.Y(ex), ex);
+					}
+				}
+			}
+
+			return rows;
+		}
+
+		private static INb<IrX> GetOptionRows(EvdeFen.Sql.SqlConditionNode criteria)
+		{
+			INb<IrX> rows = BuildOptionRows();
+			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
+			if (condition)
+			{
+				EvdeFen.Sql.SqlCriteria comparison = (EvdeFen.Sql.SqlCriteria)criteria;
+				condition = comparison.GetLeft() is EvdeFen.Sql.SqlGeneralColumn && comparison.GetOperatorAsString() != null && comparison.GetRight() != null;
+				if (condition)
+				{
+					try
+					{
+						INb<IrX> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						return filtered;
+					}
+					catch (System.Exception ex)
+					{
+						throw new bA("", VVO.Y(ex), ex);
+					}
+				}
+			}
+
+			return rows;
+		}
+
+		private INb<IrX> GetInformationRows()
+		{
+			INb<IrX> rows = new INb<IrX>();
+			IrX row = OY.G();
+			row.yh("Product", bEd.T("Product"));
+			row.yh("Version", bEd.T("Version"));
+			row.yh("Datasource", bEd.T("Datasource"));
+			row.yh("NodeId", bEd.T("NodeId"));
+			row.yh("HelpURL", bEd.T("HelpURL"));
+			row.yh("License", bEd.T("License"));
+			row.yh("Location", bEd.T("Location"));
+			row.yh("Environment", bEd.T("Environment"));
+			row.yh("DataSyncVersion", bEd.T("DataSyncVersion"));
+			row.yh("DataSyncCategory", bEd.T("DataSyncCategory"));
+			rows.Add(row);
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private INb<IrX> BuildSqlInfoRows(Nb connection)
+		{
+			INb<IrX> rows = new INb<IrX>();
+			string aggregateFunctions = "";
+			// Each capability row reads the connection's own flags, so results differ per
+			// connection.
+			bool condition = this.IsSupported("aggs");
+			if (condition)
+			{
+				aggregateFunctions = "AVG, COUNT, MAX, MIN, SUM, DISTINCT";
+			}
+			rows.Add(SqlInfoRow("AGGREGATE_FUNCTIONS", aggregateFunctions));
+			rows.Add(SqlInfoRow("COUNT", this.IsSupported("count") ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierOpenQuote, "[")));
+			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierCloseQuote, "]")));
+			ItP operators = new ItP();
+			condition = GetSupportedOperators() != null;
+			if (condition)
+			{
+				foreach (string supportedOperator in GetSupportedOperators())
+				{
+					// Operators are joined with a comma and a space, unlike the function lists,
+					// which use a bare comma.
+					condition = operators.T() > 0;
+					if (condition)
+					{
+						operators.lq(", ");
+					}
+					operators.lq(supportedOperator);
+				}
+			}
+			rows.Add(SqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
+			// The result is NO when grouping is unsupported. Otherwise it is NO_RELATION or
+			// EQUALS_SELECT, with SQL_GB_COLLATE appended when that is supported.
+			string groupBy = "NO";
+			condition = this.IsSupported("groupby");
+			if (condition)
+			{
+				groupBy = "";
+				condition = this.IsSupported("groupbynorelation");
+				if (condition)
+				{
+					groupBy = "NO_RELATION";
+				}
+				else
+				{
+					groupBy = "EQUALS_SELECT";
+				}
+				condition = this.IsSupported("groupbycollate");
+				if (condition)
+				{
+					groupBy += ", SQL_GB_COLLATE";
+				}
+			}
+			rows.Add(SqlInfoRow("GROUP_BY", groupBy));
+			string joinCapabilities = "";
+			// The basic joins flag is checked first, so when both flags are set the shorter list
+			// is reported. The subqueries row follows the same rule.
+			condition = this.IsSupported("joins");
+			if (condition)
+			{
+				joinCapabilities = "LEFT, RIGHT, FULL, INNER";
+			}
+			else
+			{
+				condition = this.IsSupported("joinsfull");
+				if (condition)
+				{
+					joinCapabilities = "NESTED, LEFT, RIGHT, INNER, NOT_ORDERED, ALL_COMPARISON_OPS";
+				}
+			}
+			rows.Add(SqlInfoRow("OJ_CAPABILITIES", this.IsSupported("joins") || this.IsSupported("joinsfull") ? joinCapabilities : "NO"));
+			rows.Add(SqlInfoRow("OUTER_JOINS", this.IsSupported("joins") || this.IsSupported("joinsfull") ? "YES" : "NO"));
+			string subqueries = "";
+			condition = this.IsSupported("subqueries");
+			if (condition)
+			{
+				subqueries = "COMPARISON, EXISTS, IN";
+			}
+			else
+			{
+				condition = this.IsSupported("subqueriesfull");
+				if (condition)
+				{
+					subqueries = "COMPARISON, EXISTS, IN, CORRELATED_SUBQUERIES, QUANTIFIED";
+				}
+			}
+			rows.Add(SqlInfoRow("SUBQUERIES", this.IsSupported("subqueries") || this.IsSupported("subqueriesfull") ? subqueries : "NO"));
+			rows.Add(SqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.StringFunctions))));
+			rows.Add(SqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.NumericFunctions))));
+			rows.Add(SqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.TimeDateFunctions))));
+			rows.Add(SqlInfoRow("REPLICATION_SKIP_TABLES", this.dataConnection.eR(EvdeFen.Sql.DbOptions.ReplicationSkipTables, null)));
+			rows.Add(SqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.dataConnection.eR(EvdeFen.Sql.DbOptions.ReplicationTimeCheckColumns, null)));
+			rows.Add(SqlInfoRow("IDENTIFIER_PATTERN", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierPattern, null)));
+			rows.Add(SqlInfoRow("SUPPORT_TRANSACTION", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportTransaction, false) ? "YES" : "NO"));
+			object dialect = this.dataConnection.II(EvdeFen.Sql.DbOptions.Dialect);
+			// A dialect given as a Dialect object is not listed, and only other values are cast to
+			// string.
+			condition = dialect != null && !(dialect is EvdeFen.Sql.Dialect);
+			if (condition)
+			{
+				rows.Add(SqlInfoRow("DIALECT", (string)dialect));
+			}
+			rows.Add(SqlInfoRow("KEY_PROPERTIES", this.dataConnection.eR(EvdeFen.Sql.DbOptions.KeyProperties, null)));
+			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("DataSyncVersion".ToUpper(), bEd.T("DataSyncVersion")));
+			rows.Add(SqlInfoRow("DataSyncCategory".ToUpper(), bEd.T("DataSyncCategory")));
+			rows.Add(SqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(connection) ? "true" : "false"));
+			rows.Add(SqlInfoRow("SUPPORTS_BATCH_OPERATIONS", this.dataConnection.IV("bulkinsert") || this.dataConnection.IV("bulkupdate") || this.dataConnection.IV("bulkdelete") ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
+			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
+			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", gVj.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		private static INb<IrX> BuildOptionRows()
+		{
+			INb<IrX> rows = new INb<IrX>();
+			// Only string, bool and int values are listed, plus string arrays joined by a comma.
+			// Other types and unset options are skipped.
+			System.Array options = System.Enum.GetValues(typeof(EvdeFen.Sql.DbOptions));
+			bool condition = options != null;
+			if (condition)
+			{
+				for (int i = 0; i < options.Length; i++)
+				{
+					EvdeFen.Sql.DbOptions option = (EvdeFen.Sql.DbOptions)options.GetValue(i);
+					object value = gVj.G.GetConfigAsObject(option);
+					condition = value != null;
+					if (condition)
+					{
+						condition = value is string || value is bool || value is int;
+						if (condition)
+						{
+							rows.Add(OptionRow(System.Enum.GetName(typeof(EvdeFen.Sql.DbOptions), option), value.ToString()));
+						}
+						else
+						{
+							condition = value is string[];
+							if (condition)
+							{
+								ItP joined = new ItP();
+								string[] items = (string[])value;
+								for (int j = 0; j < items.Length; j++)
+								{
+									condition = j != 0;
+									if (condition)
+									{
+										joined.lq(",");
+									}
+									joined.lq(items[j]);
+								}
+								rows.Add(OptionRow(System.Enum.GetName(typeof(EvdeFen.Sql.DbOptions), option), joined.ToString()));
+							}
+						}
+					}
+				}
+			}
+			INb<IrX> result = rows;
+			return result;
+		}
+
+		/// <summary>
+		/// Walks the whole access chain and is true if any link is IPE.
+		/// </summary>
+		private static bool SupportsEnhancedSql(Nb connection)
+		{
+			bool supported = false;
+			EvdeFen.Sql.IDataAccess access = connection.iO();
+			while (access != null)
+			{
+				bool condition = access is IPE;
+				if (condition)
+				{
+					supported = true;
+				}
+				try
+				{
+					access = access.GetNext();
+				}
+				catch (System.Exception)
+				{
+				}
+			}
+			bool result = supported;
+			return result;
+		}
+
+		/// <summary>
+		/// An empty setting gives the default list. Otherwise items are trimmed, upper-cased and
+		/// joined without spaces, so " left , right" becomes LEFT,RIGHT.
+		/// </summary>
+		private static string FormatStringFunctions(string functions)
+		{
+			bool condition = AL.fM(functions);
+			if (condition)
+			{
+				string defaults = "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
+				return defaults;
+			}
+			else
+			{
+				ItP joined = new ItP();
+				string[] items = AL.mt(functions, ',');
+				foreach (string item in items)
+				{
+					string name = item.Trim();
+					condition = joined.T() > 0;
+					if (condition)
+					{
+						joined.lq(",");
+					}
+					joined.lq(name.ToUpper());
+				}
+				string result = joined.ToString();
+				return result;
+			}
+		}
+
+		private static string FormatNumericFunctions(string functions)
+		{
+			bool condition = AL.fM(functions);
+			if (condition)
+			{
+				string defaults = "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
+				return defaults;
+			}
+			else
+			{
+				ItP joined = new ItP();
+				string[] items = AL.mt(functions, ',');
+				foreach (string item in items)
+				{
+					string name = item.Trim();
+					condition = joined.T() > 0;
+					if (condition)
+					{
+						joined.lq(",");
+					}
+					joined.lq(name.ToUpper());
+				}
+				string result = joined.ToString();
+				return result;
+			}
+		}
+
+		private static string FormatTimeDateFunctions(string functions)
+		{
+			bool condition = AL.fM(functions);
+			if (condition)
+			{
+				string defaults = "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
+				return defaults;
+			}
+			else
+			{
+				ItP joined = new ItP();
+				string[] items = AL.mt(functions, ',');
+				foreach (string item in items)
+				{
+					string name = item.Trim();
+					condition = joined.T() > 0;
+					if (condition)
+					{
+						joined.lq(",");
+					}
+					joined.lq(name.ToUpper());
+				}
+				string result = joined.ToString();
+				return result;
+			}
+		}
+
+		private static IrX SqlInfoRow(string name, string value)
+		{
+			IrX row = OY.G();
+			row.yh("NAME", name);
+			row.yh("VALUE", value);
+			IrX result = row;
+			return result;
+		}
+
+		private static IrX OptionRow(string name, string value)
+		{
+			IrX row = OY.G();
+			row.yh("Name", name);
+			row.yh("Value", value);
+			IrX result = row;
+			return result;
+		}
+
+		private bool IsSupported(string capability)
+		{
+			bool supported = this.dataConnection.IV(capability);
+			return supported;
+		}
+
+		private static string GetSqlCapabilities()
+		{
+			string result = bEd.I();
+			return result;
+		}
+
+		/// <summary>
+		/// Views default to not updateable and everything else to updateable, unless the table's
+		/// IsUpdateable extra info says otherwise. A null tableType uses the table's own type.
+		/// </summary>
+		private static string IsUpdateable(EvdeFen.Sql.TableInfo table, string tableType)
+		{
+			bool condition = AL.fM(tableType);
+			if (condition)
+			{
+				tableType = table.GetTableType();
+			}
+			condition = AL.tS("VIEW", tableType);
+			bool defaultValue;
+			if (condition)
+			{
+				defaultValue = false;
+			}
+			else
+			{
+				defaultValue = true;
+			}
+			string result = AL.tH(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+			return result;
+		}
+
+		private static string[] GetSupportedOperators()
+		{
+			string[] result = bEd.C();
+			return result;
+		}
+
+		private static INb<ExtraColumn> MergeTablesViewsColumns()
+		{
+			EnsureCustomTables();
+			EnsureCustomViews();
+			INb<ExtraColumn> merged = new INb<ExtraColumn>();
+			foreach (ExtraColumn extraColumn in customTables)
+			{
+				merged.Add(extraColumn);
+			}
+			foreach (ExtraColumn extraColumn in customViews)
+			{
+				merged.Add(extraColumn);
+			}
+			INb<ExtraColumn> result = merged;
+			return result;
+		}
+
+		/// <summary>
+		/// These helpers do not lock on their own. They are called from the metadata builders while
+		/// syncRoot is held.
+		/// </summary>
+		private static void EnsureCustomCatalogs()
+		{
+			bool condition = customCatalogs == null;
+			if (condition)
+			{
+				customCatalogs = ParseExtraColumns(EvdeFen.Sql.DbOptions.CustomizedSysCatalogs);
+			}
+		}
+
+		private static void EnsureCustomTables()
+		{
+			bool condition = customTables == null;
+			if (condition)
+			{
+				customTables = ParseExtraColumns(EvdeFen.Sql.DbOptions.CustomizedSysTables);
+			}
+		}
+
+		private static void EnsureCustomViews()
+		{
+			bool condition = customViews == null;
+			if (condition)
+			{
+				customViews = ParseExtraColumns(EvdeFen.Sql.DbOptions.CustomizedSysViews);
+			}
+		}
+
+		private static void EnsureCustomTableColumns()
+		{
+			bool condition = customTableColumns == null;
+			if (condition)
+			{
+				customTableColumns = ParseExtraColumns(EvdeFen.Sql.DbOptions.CustomizedSysTableColumns);
+			}
+		}
+
+		private static void EnsureCustomViewColumns()
+		{
+			bool condition = customViewColumns == null;
+			if (condition)
+			{
+				customViewColumns = ParseExtraColumns(EvdeFen.Sql.DbOptions.CustomizedSysViewColumns);
+			}
+		}
+
+		/// <summary>
+		/// Returns one value per matching criterion, for example one per item of an IN list. It
+		/// returns null when none is found.
+		/// </summary>
+		private string[] GetCriteriaValues(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters)
+		{
+			EvdeFen.Sql.SqlExpression[] expressions = ms.u(statement.GetCriteria(), name);
+			bool condition = expressions == null || expressions.Length == 0;
+			string[] result;
+			if (condition)
+			{
+				result = null;
+			}
+			else
+			{
+				string[] values = new string[expressions.Length];
+				for (int i = 0; i < expressions.Length; i++)
+				{
+					condition = jH.Q(expressions[i]);
+					if (condition)
+					{
+						EvdeFen.Sql.QueryParameter parameter = ms.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
+						condition = parameter == null;
+						if (condition)
+						{
+							throw Nm.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName()));
+						}
+						values[i] = parameter.GetValueAsString();
+					}
+					else
+					{
+						EvdeFen.Sql.SqlValue value = expressions[i].Evaluate();
+						condition = value.GetValueType() == EvdeFen.Sql.SqlValueType.NULL;
+						if (condition)
+						{
+							values[i] = null;
+						}
+						values[i] = value.GetValueAsString(null);
+					}
+				}
+				result = values;
+			}
+
+			return result;
+		}
+
+		private string GetCriteriaValue(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters)
+		{
+			string result = this.GetCriteriaValue(statement, name, parameters, false);
+			return result;
+		}
+
+		/// <summary>
+		/// The requested name is matched against select-list aliases and column names. The criteria
+		/// are looked up by column name first, then by alias when that finds nothing.
+		/// </summary>
+		private string GetCriteriaValue(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters, bool matchPattern)
+		{
+			string columnName = name;
+			string alias = name;
+			EvdeFen.Sql.SqlCollectionEnum<EvdeFen.Sql.SqlColumn> enumerator = statement.GetColumns().GetEnumerator();
+			bool condition;
+			try
+			{
+				while (enumerator.MoveNext())
+				{
+					EvdeFen.Sql.SqlColumn column = enumerator.Current;
+					condition = !ItW.I(name, column.GetAlias()) && !ItW.I(name, column.GetColumnName());
+					if (condition)
+					{
+						continue;
+					}
+					columnName = column.GetColumnName();
+					alias = column.GetAlias();
+					break;
+				}
+			}
+			finally
+			{
+				enumerator.Dispose();
+			}
+			string value = EvaluateCriteria(statement, columnName, parameters, matchPattern);
+			condition = value == null && !ItW.I(columnName, alias);
+			string result;
+			if (condition)
+			{
+				result = EvaluateCriteria(statement, alias, parameters, matchPattern);
+			}
+			else
+			{
+				result = value;
+			}
+
+			return result;
+		}
+
+		private string EvaluateCriteria(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters, bool matchPattern)
+		{
+			bool condition;
+			EvdeFen.Sql.SqlExpression expression = ms.m(statement.GetCriteria(), name, matchPattern);
+			condition = expression == null;
+			string result;
+			if (condition)
+			{
+				result = null;
+			}
+			else
+			{
+				condition = jH.Q(expression);
+				if (condition)
+				{
+					// A parameter reference with no matching parameter fails with a 400 error
+					// instead of being treated as absent.
+					EvdeFen.Sql.QueryParameter parameter = ms.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
+					condition = parameter == null;
+					if (condition)
+					{
+						throw Nm.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName()));
+					}
+					result = parameter.GetValueAsString();
+				}
+				else
+				{
+					EvdeFen.Sql.SqlValue value = expression.Evaluate();
+					// A SQL NULL literal is returned as null, the same as no criterion.
+					condition = value.GetValueType() == EvdeFen.Sql.SqlValueType.NULL;
+					if (condition)
+					{
+						result = null;
+					}
+					else
+					{
+						result = value.GetValueAsString(null);
+					}
+				}
+			}
+
+			return result;
+		}
+	}
+}

@@ -1,0 +1,110 @@
+using ceo19.d.xC;
+namespace ceo190K {
+internal class OX : Kr {
+private int retryCount;
+private int retryDelay;
+private int maxRetries;
+private int reconnectCount;
+private string name;
+private IrX parameters;
+private System.Exception lastError;
+protected internal Nb k;
+public OX(string name, IrX parameters) {
+this.parameters = parameters;
+this.name = name; this.retryCount = 0; this.reconnectCount = 0; maxRetries = 1;
+}
+public void yc(tA context) {
+bool succeeded = false; FX.pU request = (FX.pU)context.yP(); while (this.retryCount < maxRetries) {
+AW error = null; try {
+Execute(request); this.retryCount = 0; retryDelay = Ob.Q(k); succeeded = true; break;
+}
+catch (bu ex) {
+bool exhausted = this.reconnectCount >= 1;
+if (exhausted) { throw new bA("CoreException", ex.j(), ex); }
+// Only one reconnect is allowed per instance; after reconnecting, the request runs again
+// immediately, and a second bu is wrapped in bA.
+HA reconnect = new HA(k, null); reconnect.A(HI.P); Execute(request); this.reconnectCount++; continue;
+}
+catch (AW ex) {
+error = ex;
+}
+catch (bA ex) {
+// A bA is retried only when an AW sits somewhere in its inner-exception chain; otherwise it is
+// rethrown unchanged.
+error = FindRetryable(ex); if (error == null) { throw; }
+}
+// A positive delay from the error overrides the current delay before sleeping.
+bool noError = error == null; if (!noError) { bool noDelay = error.T() <= 0; if (!noDelay) { retryDelay = error.T(); }
+System.Threading.Thread.Sleep(retryDelay); RecordRetry(error); }
+}
+// With retries used up, the last retryable error is rethrown; if none was recorded, the method
+// returns silently.
+if (!succeeded) { bool noLastError = lastError == null; if (!noLastError) { throw lastError; }
+}
+}
+public string yt() {
+string result = name;
+return result;
+}
+internal void E(Nb connection) {
+k = connection;
+retryDelay = Ob.Q(k);
+// Delay and retry limit come from the connection; without this call, only one attempt is made.
+maxRetries = Ob.A(k);
+}
+private void Execute(FX.pU request) {
+if (request.y is IW) {
+ExecuteStatement((IW)request.y, request);
+}
+else if (request.y is string) {
+ExecuteNamed((string)request.y, request);
+}
+else {
+throw new bA("CoreException", "Unsupported operation.");
+}
+}
+private void ExecuteStatement(IW statement, FX.pU request) {
+request.o.Ud(statement, parameters);
+}
+private void ExecuteNamed(string operationName, FX.pU request) {
+CO operation = request.B.B(operationName); if (operation == null) {
+throw new bA("CoreException", "Unsupported operation.");
+}
+IrX target = request.o.qa();
+((IrH)target).L(true);
+AL.OW(parameters, target, false);
+((IrH)target).L(false);
+bool isSimple = AL.fM(operation.h); if (!isSimple) {
+IFL loader = new IFL(null);
+Ird reader = ((IKN)request.o).C();
+loader.H(operation.e, operation.R, operation.h, null, null);
+loader.ng(reader);
+}
+else {
+request.o.nb(operation.J);
+}
+}
+private void RecordRetry(AW error) {
+this.retryCount++;
+// A negative error delay doubles the wait, e.g. 500 ms becomes 1000 ms.
+bool hasDelay = error.T() >= 0; if (!hasDelay) { retryDelay *= 2; }
+lastError = error;
+bool noConnection = k == null; if (!noConnection) {
+Nb connection = k;
+string format = "Retrying the request attempt number [{0}] after finding error: {1}";
+object[] args = new object[2];
+args[0] = this.retryCount; args[1] = AL.QK(error);
+connection.ek(XE.B(format, args), 2);
+}
+}
+private AW FindRetryable(bA error) {
+System.Exception inner = error.InnerException;
+while (inner != null) {
+if (inner is AW) { return (AW)inner; }
+inner = inner.InnerException;
+}
+return null;
+}
+}
+
+}

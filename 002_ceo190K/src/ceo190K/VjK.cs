@@ -1,0 +1,18 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class VjK : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.L(true);
+		}
+		public Vzq m() {
+			Vzq result = this.C != null ? this.C.gX() : null;
+			return result;
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+	}
+}

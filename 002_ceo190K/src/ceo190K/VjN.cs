@@ -1,0 +1,43 @@
+namespace ceo190K {
+	internal class VjN : VtN, IW, HV {
+		public void R(IKd context) {
+			this.L(context);
+			K(context);
+		}
+		public void K(IKd context) {
+			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
+			w.yh("allowresourceurl", allowResourceUrl.ToString());
+			w.yh("addHeadersToOutput", "true");
+			bool check = !ddl || !AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"));
+			if (!check) {
+				w.yq("header:name", "X-CSRF-Token");
+				w.yq("header:value", "Fetch");
+			}
+
+			context.ci((IW)new Vjt(), w, (HV)this);
+			check = m;
+			if (!check) {
+				throw gEV.V("Test Connection", "Unrecognized response from the server.", new object[0]);
+			}
+		}
+		public string c() {
+			ItP info = new ItP();
+			info.lq("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
+			info.lq("<input name='*'               desc='All inputs are available.' />");
+			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");
+			info.lq("</mirorel:info>");
+			string rsbinfo = info.ToString();
+			return rsbinfo;
+		}
+		public virtual void Ut(IrX response) {
+			bool check = response.ns("href") != 0 || m;
+			if (!check) {
+				throw gEV.V("Test Connection", "The server did not return any tables.", new object[0]);
+			}
+
+			m = true;
+			VtN.S(ddl, ddd, response);
+		}
+		protected internal bool m = false;
+	}
+}

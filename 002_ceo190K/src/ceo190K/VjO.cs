@@ -1,0 +1,14 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class VjO : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.B(context.nU("sourceid"), context.nU("destinationentityset"));
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+	}
+}

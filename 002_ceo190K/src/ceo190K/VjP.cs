@@ -1,0 +1,63 @@
+namespace ceo190K {
+	using System;
+	internal class VjP : VI, IW {
+		public string c() {
+			string info;
+			string[] parts = new string[5];
+			parts[0] = "<mirorel:info desc='Get a document from the Web using the HTTP get method.'>";
+			parts[1] = Vjm.g;
+			parts[2] = Vjm.e;
+			parts[3] = Vjm.w;
+			parts[4] = "<input name=header:name#            desc='The name for each custom header to pass with the request.' /><input name=header:value#           desc='The value for each custom header to pass with the request.' /><input name=url                 desc='The URL to retrieve.' default='' required='true'/><input name=ifmodifiedsince     desc='The if-modified-since date and time to use as a filter for the results retrieved (for example: Sat, 25 Feb 2006 04:11:47 GMT).' /><input name=localfile           desc='If specified, the results of the get will be written to this file.' /></mirorel:info>";
+			info = string.Concat(parts);
+			return info;
+		}
+		public void R(IKd context) {
+			this.A(context);
+		}
+		protected override void ct(IKd context) {
+			bool check = !AL.x();
+			if (!check) {
+				string[] names = new string[1];
+				names[0] = "localfile";
+				AL.mz(context, names);
+			}
+
+			this.u = context;
+			Ij request = Vjm.r(context);
+			string version = context.nU("version");
+			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
+			if (!check) {
+				gEO oauth = gEO.js(context);
+				request.A("Authorization", gEF.V(oauth, "GET", request.sz()));
+			}
+
+			string localFile = context.nU("localfile");
+			check = AL.fM(localFile);
+			if (!check) {
+				request.xd(context.nF(localFile));
+			}
+
+			IN client = new IN(request);
+			Ir reader = new Ir();
+			reader.T(client, "GET");
+			cookies = client.k();
+			headers = client.F();
+			string content = reader.T();
+			context.Ul("statuscode", client.x());
+			context.Ul("rss:guid", Vjm.x(content));
+			check = client.S().Equals("") || client.L().Equals("");
+			if (!check) {
+				context.Ul("ssl:issuer", client.S());
+				context.Ul("ssl:subject", client.L());
+			}
+
+			Vjm.u(context, cookies);
+			Vjm.x(context, headers);
+			context.Ul("content", content);
+			context.Uw("Get " + context.nU("url"), content);
+		}
+		private IOj cookies = new IOj();
+		private IOj headers = new IOj();
+	}
+}

@@ -1,0 +1,6 @@
+namespace ceo190K {
+	internal class VjW {
+		public string y = "";
+		public string a = "";
+	}
+}

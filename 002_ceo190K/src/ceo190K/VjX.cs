@@ -1,0 +1,17 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class VjX {
+		protected internal Vzt C;
+		protected internal void H(IKd context) {
+			bool check = AL.fM(context.nU("odataversion"));
+			if (!check) {
+				this.C.yf(context.nU("odataversion"));
+			}
+
+			check = AL.fM(context.nU("format"));
+			if (!check) {
+				this.C.yG(context.nU("format"));
+			}
+		}
+	}
+}

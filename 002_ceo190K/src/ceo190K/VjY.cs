@@ -1,0 +1,14 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class VjY : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.f(context.nU("sourceid"), context.nU("destinationid"), context.nU("destinationentityset"));
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+	}
+}

@@ -1,0 +1,93 @@
+namespace ceo190K {
+	using System;
+	using EvdeFen.Sql;
+	internal class Vjd : VtN, IW, HV {
+		public void R(IKd context) {
+			this.L(context);
+			this.A(context);
+		}
+		public void A(IKd context) {
+			string fromTable = dcy.nU("fromtable");
+			ColumnInfo[] columns = ms.j((IDataConnection)ddd, fromTable);
+			string fromKeyType = "";
+			string toKeyType = "";
+			string refTable = "";
+			string navProperty = context.nU("tonavigationproperty");
+			bool isCollection = false;
+			string refSetUrl, fromSetUrl;
+			bool convertToGmt;
+			double version;
+			bool check;
+			for (int index = 0; index < columns.Length; index++) {
+				check = !columns[index].GetIsKey();
+				if (!check) {
+					fromKeyType = columns[index].GetExtraInfo("other:internaldatatype");
+				}
+				else {
+					check = !AL.tH(columns[index].GetExtraInfo("other:isnavigation"), false) || !AL.tS(columns[index].GetExtraInfo("other:internalcolumnname"), navProperty);
+					if (!check) {
+						refTable = columns[index].GetExtraInfo("other:navgationreftable");
+						isCollection = AL.tH(columns[index].GetExtraInfo("other:naviscollection"), false);
+					}
+				}
+			}
+
+			check = !AL.fM(refTable);
+			if (!check) {
+				throw new bA("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
+			}
+
+			check = !AL.fM(X);
+			if (!check) {
+				X = w.nX("url");
+			}
+
+			refSetUrl = VtN.A(X, refTable, context, dfp);
+			fromSetUrl = VtN.A(X, fromTable, context, dfp);
+			check = AL.fM(refTable);
+			if (!check) {
+				columns = ms.j((IDataConnection)ddd, refTable);
+				for (int index = 0; index < columns.Length; index++) {
+					check = !columns[index].GetIsKey();
+					if (!check) {
+						toKeyType = columns[index].GetExtraInfo("other:internaldatatype");
+						break;
+					}
+				}
+			}
+
+			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
+			version = W();
+			w.yh("odataversion", W().ToString().Replace(',', '.'));
+			T(w, ms.Y(context, fromTable, false));
+			w.yh("sourceid", fromSetUrl + "(" + gEd.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+			w.yh("destinationentityset", navProperty);
+			check = !isCollection || !(version < 4d);
+			if (!check) {
+				w.yh("destinationid", navProperty + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+			}
+			else {
+				check = !isCollection || !(version >= 4d);
+				if (!check) {
+					w.yh("destinationid", refSetUrl + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+				}
+				else {
+					check = isCollection || !(version <= 3d);
+					if (!check) {
+						w.yh("destinationid", navProperty);
+					}
+				}
+			}
+
+			context.ci((IW)new Vjj(), w, (HV)this);
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+		public void Ut(IrX response) {
+			dcy.qP();
+		}
+		protected internal bool dfp = false;
+	}
+}

@@ -1,0 +1,14 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class Vjj : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.m(context.nU("sourceid"), context.nU("destinationid"));
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+	}
+}

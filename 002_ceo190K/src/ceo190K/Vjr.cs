@@ -1,0 +1,14 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class Vjr : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.S();
+		}
+		public string c() {
+			string info = "";
+			return info;
+		}
+	}
+}

@@ -1,0 +1,2765 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ceo190K
+{
+    internal partial class Vjs
+    {
+        /// <summary>
+        /// Fills every clause from one parsed statement. When dfb is set and aggregates are
+        /// present, SELECT becomes an $apply aggregate instead of $select. A $select that is
+        /// already set is not rebuilt.
+        /// </summary>
+        public virtual void Q(SqlQueryStatement statement)
+        {
+            if (this.dfb && this.HasAggregateColumns(statement.GetColumns()))
+            {
+                this.BuildAggregates(statement.GetColumns());
+            }
+            else if (AL.fM(this.selectClause))
+            {
+                DetectCountMode(statement);
+                string select = this.PE(statement);
+                this.selectClause = select;
+            }
+
+            // The filter is built before HAVING and ORDER BY. BuildOrderBy reads applyParts, so it
+            // only sees the transformations that were set before it runs.
+            this.filterClause = this.PR(statement);
+            this.applyParts.Having = this.BuildHavingFilter(statement);
+            this.orderByClause = this.BuildOrderBy(statement);
+            this.applyParts.Filter = this.filterClause;
+            this.applyParts.GroupBy = BuildGroupBy(statement.GetGroupBy(), this.C, false, this.i);
+            this.expandClause = this.BuildExpand();
+        }
+
+        public string D()
+        {
+            return this.selectClause;
+        }
+
+        public string m()
+        {
+            return this.orderByClause;
+        }
+
+        public string Q()
+        {
+            return this.filterClause;
+        }
+
+        public string I()
+        {
+            return this.expandClause;
+        }
+
+        /// <summary>
+        /// Returns a key path only when dfk is set and the criteria matched every key column.
+        /// Otherwise it returns an empty string.
+        /// </summary>
+        public virtual string o(string baseUrl, string entitySet, string resourcePath)
+        {
+            string keyPath = null;
+            if (this.dfk)
+            {
+                keyPath = this.keyLookup.BuildKeyPath(baseUrl, entitySet, resourcePath, this.X, this.odataVersion, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.M);
+            }
+            else
+            {
+                keyPath = "";
+            }
+            return keyPath;
+        }
+
+        /// <summary>
+        /// Maps the detected count mode to a count option. Count plus other columns gives an inline
+        /// count, count alone gives a count-only request, and everything else gives none.
+        /// </summary>
+        public virtual string V()
+        {
+            string countOption = null;
+            if (this.countMode == Vjs.eK.calcSelevAndRows)
+            {
+                countOption = "InlineCount";
+            }
+            else if (this.countMode == Vjs.eK.calcRows)
+            {
+                countOption = "CountOnly";
+            }
+            else
+            {
+                countOption = "None";
+            }
+            return countOption;
+        }
+
+        public void j(string value)
+        {
+            this.odataVersion = AL.C(value, this.odataVersion);
+        }
+
+        public void Y(CP value)
+        {
+            this.C = value;
+        }
+
+        public void m(bool value)
+        {
+            this.dfb = value;
+        }
+
+        public void B(bool value)
+        {
+            this.dfc = value;
+        }
+
+        public void E(string value)
+        {
+            this.dateTimeFormat = value;
+        }
+
+        public void G(string value)
+        {
+            this.dateTimeOffsetFormat = value;
+        }
+
+        public void L(string value)
+        {
+            this.dateFormat = value;
+        }
+
+        /// <summary>
+        /// An empty value is ignored, so lambdaOperator keeps its default "any".
+        /// </summary>
+        public void N(string value)
+        {
+            if (!AL.fM(value))
+            {
+                this.lambdaOperator = value;
+            }
+        }
+
+        public void PQ(bool value)
+        {
+            this.dfd = value;
+        }
+
+        public void PP(string value)
+        {
+            this.X = value;
+        }
+
+        public void Pj(bool value)
+        {
+            this.dfe = value;
+        }
+
+        public void PF(bool value)
+        {
+            this.dff = value;
+        }
+
+        public void PO(string value)
+        {
+            this.a = value;
+        }
+
+        public void PY(string value)
+        {
+            this.i = value;
+        }
+
+        public void Pm(bool value)
+        {
+            this.M = value;
+        }
+
+        /// <summary>
+        /// Names are stored lower-cased because the lookup in V lower-cases the column name before
+        /// comparing.
+        /// </summary>
+        public void Pt(string[] columns)
+        {
+            this.customFilterColumns = new INb<string>();
+            foreach (string column in columns)
+            {
+                this.customFilterColumns.Add(column.ToLower());
+            }
+        }
+
+        public void PX(bool value)
+        {
+            this.dfh = value;
+        }
+
+        public void Pc(bool value)
+        {
+            this.dfi = value;
+        }
+
+        public bool H()
+        {
+            return this.filterPushedDown;
+        }
+
+        public void Pd(bool value)
+        {
+            this.dfk = value;
+        }
+
+        /// <summary>
+        /// Joins the $apply transformations in a fixed order: compute, filter, groupby or
+        /// aggregate, then the HAVING filter. The WHERE filter is only included when some other
+        /// transformation exists. For example: "compute(...)/filter(A gt
+        /// 1)/groupby((B),aggregate(Price with sum as Total))/filter(Total gt 5)".
+        /// </summary>
+        public string N()
+        {
+            string apply = null;
+            if (AL.fM(this.applyParts.Compute) && AL.fM(this.applyParts.Aggregate) && AL.fM(this.applyParts.GroupBy) && AL.fM(this.applyParts.Having))
+            {
+                apply = null;
+            }
+            else
+            {
+                ItP builder = new ItP();
+                AppendTransformation(builder, "compute", this.applyParts.Compute);
+                if (!AL.fM(this.applyParts.Filter))
+                {
+                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Filter));
+                }
+
+                // When both are present, the aggregate goes inside groupby, so the totals are
+                // computed per group.
+                if (this.applyParts.GroupBy != null && this.applyParts.Aggregate != null)
+                {
+                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy + ",aggregate(" + AL.ff(this.applyParts.Aggregate) + ")");
+                }
+                else
+                {
+                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy);
+                    if (this.applyParts.Aggregate != null)
+                    {
+                        AppendTransformation(builder, "aggregate", AL.ff(this.applyParts.Aggregate));
+                    }
+                }
+
+                // The HAVING filter comes after the aggregation, so it can refer to aggregate
+                // aliases.
+                if (!AL.fM(this.applyParts.Having))
+                {
+                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Having));
+                }
+
+                apply = builder.ToString();
+            }
+
+            return apply;
+        }
+
+        /// <summary>
+        /// A count formula beside other columns needs both rows and the count. A count formula
+        /// alone only needs the count. With no count at all, countMode is left unchanged.
+        /// </summary>
+        private void DetectCountMode(SqlQueryStatement statement)
+        {
+            bool hasCount = false;
+            bool hasOther = false;
+            foreach (SqlColumn column in statement.GetColumns())
+            {
+                if (column is SqlFormulaColumn && AL.tS(column.GetColumnName(), "count"))
+                {
+                    hasCount = true;
+                }
+                else
+                {
+                    hasOther = true;
+                }
+            }
+
+            if (hasOther && hasCount)
+            {
+                this.countMode = eK.calcSelevAndRows;
+            }
+            else if (hasCount)
+            {
+                this.countMode = Vjs.eK.calcRows;
+            }
+        }
+
+        private bool HasAggregateColumns(SqlCollection<SqlColumn> columns)
+        {
+            bool found = false;
+            foreach (SqlColumn column in columns)
+            {
+                if (column is SqlFormulaColumn && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                {
+                    found = true;
+                    break;
+                }
+            }
+
+            return found;
+        }
+
+        /// <summary>
+        /// Builds $select. The unselected set starts with every selectable column, and each column
+        /// the query uses is removed from it. If nothing is left, all columns were chosen. In that
+        /// case $select is cleared, set to "*" in UseStar mode, or the expand's nested select is
+        /// cleared.
+        /// </summary>
+        protected internal virtual string PE(SqlQueryStatement statement)
+        {
+            INb<string> selected = new INb<string>();
+            INb<string> unselected = new INb<string>();
+            ItP select = new ItP();
+            ItP compute = new ItP();
+            for (int index = 0; index < this.C.B(); index++)
+            {
+                ColumnInfo column = this.C.N(index);
+                string columnName = VtN.m(column);
+                if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
+                {
+                    unselected.Add(columnName);
+                }
+            }
+
+            bool hasWildcard = false;
+            foreach (SqlColumn column in statement.GetColumns())
+            {
+                if (column is SqlWildcardColumn)
+                {
+                    select.E(0);
+                    hasWildcard = true;
+                    break;
+                }
+                else if (column is SqlGeneralColumn)
+                {
+                    this.G(statement, (SqlGeneralColumn)column, selected, unselected, select);
+                }
+                else if (column is SqlFormulaColumn)
+                {
+                    this.D(statement, (SqlFormulaColumn)column, selected, unselected, select);
+                    // When dfc is set, supported non-aggregate formulas are also sent as $apply
+                    // compute entries. For example, "length(Name) as L".
+                    if (this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
+                    {
+                        compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                    }
+                }
+            }
+
+            if (compute.T() > 0)
+            {
+                this.applyParts.Compute = compute.ToString();
+            }
+
+            // A wildcard stops the scan and clears the select text that was built so far.
+            if (!this.d.Equals("ExpandAll") && unselected.f() == 0)
+            {
+                select.E(0);
+                if (this.d.Equals("UseStar"))
+                {
+                    select.lq("*");
+                }
+                else
+                {
+                    this.dev.m.E(0);
+                }
+            }
+            else if (hasWildcard && this.d.Equals("ExpandAll"))
+            {
+                unselected.Clear();
+                for (int index = 0; index < this.C.B(); index++)
+                {
+                    ColumnInfo column = this.C.N(index);
+                    string columnName = mm(column.GetColumnName(), this.C);
+                    if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
+                    {
+                        unselected.Add(columnName);
+                        columnName = columnName.IndexOf('.') > 0 ? ItW.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                        this.eq(column, columnName, select, selected);
+                    }
+                }
+            }
+
+            string result = select.ToString();
+            return result;
+        }
+
+        /// <summary>
+        /// Adds a plain column to the select. Unknown columns, pseudo-columns, navigation columns
+        /// and columns from other tables are ignored.
+        /// </summary>
+        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, INb<string> selected, INb<string> unselected, ItP select)
+        {
+            SqlTable table = statement.GetResolvedTable(column.GetTableName());
+            if (!((CN<ColumnInfo>)this.C).H(column.GetColumnName()))
+            {
+                return;
+            }
+
+            ColumnInfo info = this.C.r(column.GetColumnName());
+            bool isPseudo = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
+            bool isNavigation = AL.tH(info.GetExtraInfo("other:isnavigation"), false);
+            if (!isPseudo && !isNavigation && (table == null || table.GetName().Equals(statement.GetTableName())))
+            {
+                string columnName = mm(column.GetColumnName(), this.C);
+                if (!jQ(column.GetColumnName()))
+                {
+                    if (unselected.Contains(columnName))
+                    {
+                        unselected.Remove(columnName);
+                    }
+
+                    // Only the top-level property is selected. For example, "Address.City" selects
+                    // "Address".
+                    columnName = columnName.IndexOf('.') > 0 ? ItW.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                    this.eq(info, columnName, select, selected);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Turns SELECT aggregates into the $apply aggregate list. Plain columns here are left to
+        /// groupby. Non-aggregate formulas go to compute when dfc allows it.
+        /// </summary>
+        private void BuildAggregates(SqlCollection<SqlColumn> columns)
+        {
+            ItP aggregate = new ItP();
+            ItP aggregates = new ItP();
+            ItP compute = new ItP();
+            foreach (SqlColumn column in columns)
+            {
+                aggregate.E(0);
+                if (column is SqlGeneralColumn)
+                {
+                    continue;
+                }
+                else if (column is SqlFormulaColumn && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                {
+                    this.AppendAggregate((SqlFormulaColumn)column, null, aggregate);
+                }
+                else if (column is SqlFormulaColumn && this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
+                {
+                    compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                }
+
+                if (aggregate.T() > 0)
+                {
+                    aggregates.lq(aggregates.T() > 0 ? "," : "").lq(aggregate);
+                }
+            }
+
+            if (aggregates.T() > 0)
+            {
+                this.applyParts.Aggregate = aggregates.ToString();
+            }
+
+            if (compute.T() > 0)
+            {
+                this.applyParts.Compute = compute.ToString();
+            }
+        }
+
+        /// <summary>
+        /// Builds one aggregate entry, such as "Price with sum as Total". The " with sum as Total"
+        /// part is appended first, and the column path is then inserted in front. A nested formula
+        /// is inserted in front as its function text. COUNT(*) becomes "$count as Alias".
+        /// </summary>
+        private void AppendAggregate(SqlFormulaColumn column, SqlFormulaColumn parent, ItP aggregate)
+        {
+            string aggregateName = GetAggregateName(column, parent);
+            if (IsInList(aggregateName, this.aggregateFunctions))
+            {
+                if (aggregateName.Equals("$count"))
+                {
+                    aggregate.lq("$count as " + column.GetAlias());
+                }
+                else
+                {
+                    aggregate.lq(" with " + aggregateName + " as " + column.GetAlias());
+                    if (!aggregateName.Equals("$count"))
+                    {
+                        foreach (SqlExpression parameter in column.GetParameters())
+                        {
+                            if (parameter is SqlFormulaColumn)
+                            {
+                                this.AppendAggregate((SqlFormulaColumn)parameter, column, aggregate);
+                            }
+                            else if (parameter is SqlWildcardColumn)
+                            {
+                                continue;
+                            }
+                            else if (parameter is SqlGeneralColumn)
+                            {
+                                this.InsertAggregateColumn((SqlGeneralColumn)parameter, aggregate);
+                            }
+                        }
+                    }
+                }
+            }
+            else
+            {
+                aggregate.yM(0, FormatFunction(column));
+            }
+        }
+
+        /// <summary>
+        /// Nothing is inserted into an empty entry, so a column alone never forms an aggregate.
+        /// </summary>
+        private void InsertAggregateColumn(SqlGeneralColumn column, ItP aggregate)
+        {
+            string path = GetColumnPath(column, this.C, this.i);
+            if (aggregate.T() > 0)
+            {
+                aggregate.yM(0, path);
+            }
+        }
+
+        /// <summary>
+        /// Walks formula arguments recursively so that every column a formula uses is selected.
+        /// </summary>
+        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, INb<string> selected, INb<string> unselected, ItP select)
+        {
+            foreach (SqlExpression parameter in formula.GetParameters())
+            {
+                if (parameter is SqlFormulaColumn)
+                {
+                    this.D(statement, (SqlFormulaColumn)parameter, selected, unselected, select);
+                }
+                else if (parameter is SqlWildcardColumn)
+                {
+                    continue;
+                }
+                else if (parameter is SqlGeneralColumn)
+                {
+                    this.G(statement, (SqlGeneralColumn)parameter, selected, unselected, select);
+                }
+            }
+        }
+
+        /// <summary>
+        /// A formula counts as an aggregate when its mapped name is listed in functions.
+        /// COUNT(DISTINCT x) only counts when "countdistinct" is listed.
+        /// </summary>
+        public static bool m(SqlFormulaColumn formula, string[] functions)
+        {
+            bool isAggregate = IsInList(GetAggregateName(formula, null), functions);
+            if (!isAggregate && AL.tS("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.tS("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
+            {
+                foreach (string function in functions)
+                {
+                    if (AL.tS(function, "countdistinct"))
+                    {
+                        isAggregate = true;
+                        break;
+                    }
+                }
+            }
+
+            return isAggregate;
+        }
+
+        private static bool IsInList(string name, string[] list)
+        {
+            bool found = false;
+            foreach (string item in list)
+            {
+                if (AL.tS(name, item))
+                {
+                    found = true;
+                    break;
+                }
+            }
+
+            return found;
+        }
+
+        /// <summary>
+        /// A formula can be computed when it is a known OData function. An aggregate qualifies only
+        /// through its first argument, for example SUM(ROUND(x)). The exception is swallowed so
+        /// that an unknown name simply reads as unsupported.
+        /// </summary>
+        public static bool Y(SqlFormulaColumn formula, string[] functions)
+        {
+            bool supported = false;
+            string functionName = null;
+            try
+            {
+                functionName = NormalizeFunctionName(formula.GetColumnName(), false);
+            }
+            catch (Exception)
+            {
+            }
+
+            if (!AL.fM(functionName))
+            {
+                supported = true;
+            }
+            else if (IsInList(GetAggregateName(formula, null), functions))
+            {
+                if (formula.GetParameters().Size() > 0 && (formula.GetParameters().Get(0) is SqlFormulaColumn))
+                {
+                    supported = Y((SqlFormulaColumn)formula.GetParameters().Get(0), functions);
+                }
+                else
+                {
+                    supported = false;
+                }
+            }
+
+            return supported;
+        }
+
+        /// <summary>
+        /// Places a selected column. When dfe is set and a navigation path exists, base columns go
+        /// to the main select. Other columns are prefixed with the navigation path below version 4,
+        /// and from version 4 on they go to the expand's nested $select. Navigation columns are
+        /// never selected directly.
+        /// </summary>
+        protected internal virtual void eq(ColumnInfo column, string columnName, ItP select, INb<string> selected)
+        {
+            if (this.dfe)
+            {
+                if (!AL.fM(this.i))
+                {
+                    if (VtN.x(column))
+                    {
+                        VtN.V(columnName, select, selected);
+                    }
+                    else if (this.odataVersion < 4)
+                    {
+                        VtN.V(this.i + "/" + columnName, select, selected);
+                    }
+                    else
+                    {
+                        VtN.V(columnName, this.dev.m, selected);
+                    }
+                }
+                else
+                {
+                    if (VtN.x(column))
+                    {
+                        return;
+                    }
+
+                    VtN.V(columnName, select, selected);
+                }
+            }
+            else if (!AL.tH(column.GetExtraInfo("other:isnavigation"), false))
+            {
+                VtN.V(columnName, select, selected);
+            }
+        }
+
+        /// <summary>
+        /// Builds $orderby. Aggregate sort keys are matched to their SELECT aliases, and keys that
+        /// cannot be mapped are left out.
+        /// </summary>
+        private string BuildOrderBy(SqlQueryStatement statement)
+        {
+            ItP orderBy = new ItP();
+            INq<string, string> aliases = null;
+            if (this.dfb)
+            {
+                aliases = S(statement.GetColumns(), this.aggregateFunctions);
+            }
+
+            foreach (SqlOrderSpec spec in statement.GetOrderBy())
+            {
+                string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
+                if (!AL.fM(path))
+                {
+                    VtN.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (INb<string>)null);
+                }
+            }
+
+            string result = orderBy.ToString();
+            return result;
+        }
+
+        /// <summary>
+        /// Collection columns, navigation columns, columns flagged as not sortable and "EvdeFen/"
+        /// paths cannot be sorted by the service. A plain query in navigation_set mode sends no
+        /// column sort. The aliases map is only built when dfb is set, and aggregate sort keys
+        /// depend on it.
+        /// </summary>
+        public static string U(SqlOrderSpec spec, CP columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, INq<string, string> aliases)
+        {
+            string orderBy = null;
+            if (spec.GetExpr() is SqlGeneralColumn)
+            {
+                SqlGeneralColumn column = (SqlGeneralColumn)spec.GetExpr();
+                string columnName = column.GetColumnName();
+                ColumnInfo info = ms.A(columnName, columns);
+                if (!AL.tH(info.GetExtraInfo("other:iscollection"), false) && !AL.tH(info.GetExtraInfo("other:isnavigation"), false) && AL.tH(info.GetExtraInfo("other:supportsorderby"), true))
+                {
+                    string path = GetColumnPath(column, columns, navigationPath);
+                    if ((!plainQuery || !AL.tS("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
+                    {
+                        orderBy = path;
+                    }
+                }
+            }
+            else if ((spec.GetExpr() is SqlFormulaColumn) && m((SqlFormulaColumn)spec.GetExpr(), functions))
+            {
+                ItP key = new ItP();
+                j((SqlFormulaColumn)spec.GetExpr(), key);
+                if (aliases.ContainsKey(key.ToString()))
+                {
+                    orderBy = aliases.E(key.ToString());
+                }
+            }
+
+            return orderBy;
+        }
+
+        /// <summary>
+        /// Builds the expand clause, for example "Orders($select=A,B;$filter=A eq 1)", or just the
+        /// navigation name when there are no options.
+        /// </summary>
+        private string BuildExpand()
+        {
+            string expand = "";
+            if (!AL.fM(this.i))
+            {
+                ItP options = new ItP();
+                if (this.dev.m.T() > 0)
+                {
+                    options.lq("$select=" + this.dev.m);
+                }
+
+                if (this.dev.b.T() > 0)
+                {
+                    options.lq((options.T() > 0 ? ";" : "") + "$filter=" + this.dev.b);
+                }
+
+                expand = this.i + (options.T() > 0 ? "(" + options.ToString() + ")" : "");
+            }
+
+            return expand;
+        }
+
+        /// <summary>
+        /// Builds the main filter. With dfe set, the key lookup is turned off. Otherwise the key
+        /// columns are counted first, so the key path can later check for a full match. From
+        /// version 4 on, a navigation query also renders the criteria into the expand filter.
+        /// </summary>
+        public virtual string PR(SqlQueryStatement statement)
+        {
+            ItP filter = new ItP();
+            ItP rawFilter = new ItP();
+            if (this.dfe)
+            {
+                this.keyLookup.KeyValues = null;
+            }
+            else
+            {
+                this.keyLookup.CountKeyColumns(this.C.A());
+            }
+
+            if (statement.GetCriteria() != null)
+            {
+                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                {
+                    this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
+                }
+
+                this.V(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
+            }
+
+            string result;
+            // A raw EvdeFen.Filter value replaces all built filter text.
+            if (rawFilter.T() > 0)
+            {
+                result = rawFilter.ToString();
+            }
+            else
+            {
+                result = filter.ToString();
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// Runs the same filter build and reports whether the whole WHERE clause could be sent to
+        /// the service.
+        /// </summary>
+        public bool Pv(SqlQueryStatement statement)
+        {
+            ItP filter = new ItP();
+            ItP rawFilter = new ItP();
+            if (this.dfe)
+            {
+                this.keyLookup.KeyValues = null;
+            }
+            else
+            {
+                this.keyLookup.CountKeyColumns(this.C.A());
+            }
+
+            Vjs.ex outcome = Vjs.ex.eval;
+            if (statement.GetCriteria() != null)
+            {
+                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                {
+                    this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
+                }
+
+                outcome = this.V(filter, rawFilter, (SqlExpression)statement.GetCriteria(), false, null);
+            }
+
+            bool pushedDown;
+            if (outcome == ex.skipsql || (!this.filterPushedDown))
+            {
+                pushedDown = false;
+            }
+            else
+            {
+                pushedDown = true;
+            }
+
+            return pushedDown;
+        }
+
+        /// <summary>
+        /// Renders one node of a WHERE or HAVING tree into OData filter text. The return value says
+        /// whether the node was rendered (eval), left to the caller as special (handled), or
+        /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
+        /// rows from the service still have to be filtered locally.
+        /// </summary>
+        protected internal virtual Vjs.ex V(ItP filter, ItP rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
+        {
+            Vjs.ex result = ex.eval;
+            if (expression is SqlCondition)
+            {
+                SqlCondition condition = (SqlCondition)expression;
+                ItP left = new ItP();
+                Vjs.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
+                SqlLogicalOperator logicOp = condition.GetLogicOp();
+                string separator = "";
+                // The separator is only needed once the left side produced text. When the left
+                // side is empty, the right side is emitted without a leading " and " or " or ".
+                if (logicOp == SqlLogicalOperator.And && left.T() > 1)
+                {
+                    separator = " and ";
+                }
+                else if (logicOp == SqlLogicalOperator.Or && left.T() > 1)
+                {
+                    separator = " or ";
+                    // A key lookup by path is only valid for a pure AND of key equalities. Any OR
+                    // turns the lookup off for the whole query.
+                    this.keyLookup.KeyValues = null;
+                }
+
+                ItP right = new ItP();
+                Vjs.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
+                ItP combined = new ItP();
+                if (leftResult != ex.skipsql && left.T() > 0)
+                {
+                    // Every piece is capped below 1000 characters. Text that would reach the cap
+                    // is dropped and marked as not pushed down, rather than sent as an overlong
+                    // request.
+                    if (combined.T() + left.T() < 1000)
+                    {
+                        combined.lq(left);
+                    }
+                    else
+                    {
+                        leftResult = ex.skipsql;
+                        this.filterPushedDown = false;
+                    }
+                }
+
+                if (rightResult != ex.skipsql && right.T() > 0)
+                {
+                    if (combined.T() + right.T() < 1000)
+                    {
+                        if (combined.T() > 0)
+                        {
+                            combined.lq(separator);
+                        }
+
+                        combined.lq(right);
+                    }
+                    else
+                    {
+                        rightResult = ex.skipsql;
+                        this.filterPushedDown = false;
+                    }
+                }
+
+                // Under OR, dropping one side would narrow the result and lose rows. So if either
+                // side was skipped, the whole OR is discarded, and the local filter then sees
+                // every row.
+                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.Or)
+                {
+                    combined.E(0);
+                }
+
+                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.And)
+                {
+                    if (filter.N("not ") == filter.T() - 4)
+                    {
+                        combined.E(filter.T() - 4);
+                    }
+                }
+
+                // Under AND, a dropped side only widens the result, so the remaining side is still
+                // sent. The final local filtering removes the extra rows.
+                if (combined.T() > 0 && combined.T() + filter.T() < 1000)
+                {
+                    // OR groups are parenthesised so they keep their meaning when joined to
+                    // neighbours with " and ".
+                    filter.lq((logicOp == SqlLogicalOperator.Or ? "(" : "") + combined.ToString() + (logicOp == SqlLogicalOperator.Or ? ")" : ""));
+                }
+                else
+                {
+                    result = ex.skipsql;
+                    this.filterPushedDown = false;
+                }
+            }
+            else if (expression is SqlConditionNot)
+            {
+                // A negation cannot be expressed as a key path, so the key lookup is turned off.
+                this.keyLookup.KeyValues = null;
+                filter.lq("not ");
+                result = this.V(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
+                // The 4 characters removed are exactly "not ", which was appended above. Removing
+                // them keeps a skipped inner condition from leaving a dangling "not ".
+                if (result == ex.skipsql)
+                {
+                    filter.C(filter.T() - 4, filter.T());
+                }
+            }
+            else if (expression is SqlFormulaColumn)
+            {
+                // A bare formula used as a condition, such as a boolean function, is only sent
+                // when dfi is set. Otherwise the node is skipped.
+                if (this.dfi)
+                {
+                    this.keyLookup.KeyValues = null;
+                    eM operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
+                    if (!AL.fM(operand.C))
+                    {
+                        filter.lq(operand.C);
+                    }
+                }
+                else
+                {
+                    result = ex.skipsql;
+                }
+            }
+            else if (expression is SqlCriteria)
+            {
+                SqlCriteria criteria = (SqlCriteria)expression;
+                eM leftOperand = new eM();
+                eM rightOperand = new eM();
+                try
+                {
+                    if (criteria.GetLeft() is SqlGeneralColumn)
+                    {
+                        leftOperand = this.ResolveColumnOperand((SqlGeneralColumn)criteria.GetLeft());
+                    }
+                    else if (criteria.GetLeft() is SqlValueExpression)
+                    {
+                        leftOperand = (eM)ms.Z((SqlValueExpression)criteria.GetLeft(), (Xs)new eM());
+                    }
+                    else if (criteria.GetLeft() is SqlFormulaColumn)
+                    {
+                        if (this.dfi || (aliases != null && aliases.m() > 0))
+                        {
+                            leftOperand = this.ResolveFormulaOperand((SqlFormulaColumn)criteria.GetLeft(), aliases);
+                        }
+                        else
+                        {
+                            result = ex.skipsql;
+                        }
+                    }
+
+                    if (criteria.GetRight() is SqlGeneralColumn)
+                    {
+                        rightOperand = this.ResolveColumnOperand((SqlGeneralColumn)criteria.GetRight());
+                    }
+                    else if (criteria.GetRight() is SqlValueExpression)
+                    {
+                        rightOperand = (eM)ms.Z((SqlValueExpression)criteria.GetRight(), (Xs)new eM());
+                    }
+                    else if (criteria.GetRight() is SqlFormulaColumn)
+                    {
+                        if (this.dfi)
+                        {
+                            rightOperand = this.ResolveFormulaOperand((SqlFormulaColumn)criteria.GetRight(), aliases);
+                        }
+                        else
+                        {
+                            result = ex.skipsql;
+                        }
+                    }
+                    else if (criteria.GetRight() is SqlExpressionList)
+                    {
+                        rightOperand = (eM)ms.Tm((SqlExpressionList)criteria.GetRight(), (Xs)new eM());
+                    }
+                    else if (criteria.GetRight() is SqlSubQueryExpression)
+                    {
+                        result = ex.skipsql;
+                    }
+                }
+                catch (bA error)
+                {
+                    // Any resolution error turns the key lookup off. Errors coded "SQL Exception"
+                    // only drop this criterion; every other error propagates to the caller.
+                    this.keyLookup.KeyValues = null;
+                    if (error.S().Equals("SQL Exception"))
+                    {
+                        result = ex.skipsql;
+                    }
+                    else
+                    {
+                        throw error;
+                    }
+                }
+
+                // Records "key column = literal" pairs for a direct key lookup. The ContainsKey
+                // check means a second equality on the same key falls to the else branch and turns
+                // the lookup off, instead of overwriting the first value.
+                if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != ms.Gl.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
+                {
+                    this.keyLookup.KeyValues.tk(leftOperand.T, rightOperand.C);
+                    this.keyLookup.MatchedKeyCount += 1;
+                }
+                else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != ms.Gl.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
+                {
+                    this.keyLookup.KeyValues.tk(rightOperand.T, leftOperand.C);
+                    this.keyLookup.MatchedKeyCount += 1;
+                }
+                else
+                {
+                    this.keyLookup.KeyValues = null;
+                }
+
+                bool filterable;
+                // Columns flagged as not supporting filters make the criterion unsendable. A
+                // missing flag counts as supported.
+                if ((leftOperand.T == null || AL.tH(leftOperand.T.GetExtraInfo("other:supportsfilter"), true)) && (rightOperand.T == null || AL.tH(rightOperand.T.GetExtraInfo("other:supportsfilter"), true)))
+                {
+                    // A comparison on a collection needs a lambda such as any(...). When
+                    // lambdaOperator is "none", no lambda is available, so the criterion is
+                    // skipped.
+                    filterable = (!rightOperand.IsCollection && !leftOperand.IsCollection) || !this.lambdaOperator.Equals("none");
+                }
+                else
+                {
+                    filterable = false;
+                }
+
+                if (!filterable)
+                {
+                    result = ex.skipsql;
+                }
+                else if (criteria.GetOperator() == ComparisonType.IN || criteria.GetOperator() == ComparisonType.NOT_IN)
+                {
+                    // IN or NOT IN with an empty or missing value list has no OData form, so it is
+                    // skipped.
+                    if (rightOperand.l == null || rightOperand.l.f() == 0)
+                    {
+                        result = ex.skipsql;
+                    }
+                }
+                else if (rightOperand.l != null && rightOperand.l.f() > 0)
+                {
+                    result = ex.skipsql;
+                }
+                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == ms.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == ms.Gl.STRING_CONSTANT) || (rightOperand.D == ms.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == ms.Gl.STRING_CONSTANT)))
+                {
+                    string keyword = "";
+                    string value = "";
+                    if (leftOperand.D == ms.Gl.KEYWORD_TABLE)
+                    {
+                        keyword = leftOperand.C;
+                        value = rightOperand.C;
+                    }
+                    else
+                    {
+                        keyword = rightOperand.C;
+                        value = leftOperand.C;
+                    }
+
+                    if (ItW.I(keyword, "EvdeFen.Filter"))
+                    {
+                        rawFilter.E(0);
+                        rawFilter.lq(value);
+                    }
+                }
+                else if (leftOperand.D == ms.Gl.KEYWORD_TABLE || rightOperand.D == ms.Gl.KEYWORD_TABLE)
+                {
+                    result = ex.handled;
+                }
+
+                string op = "eq";
+                // W folds the SQL operator into an OData operator or a marker word ("like", "in",
+                // "booleanformula", "skipcriteria"). The branches below dispatch on these words.
+                op = this.W(criteria, rightOperand.C);
+                if (op.Equals("skipcriteria"))
+                {
+                    result = ex.skipsql;
+                }
+                else if (this.customFilterColumns != null && (((criteria.GetLeft() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName().ToLower())) || ((criteria.GetRight() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetRight()).GetColumnName().ToLower()))))
+                {
+                    result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? ex.handled : ex.skipsql);
+                }
+
+                bool hasNavigation = !AL.fM(this.i);
+                bool usesNavigation = false;
+                bool isBaseColumn = false;
+                // When dfe is set, columns that are not base columns belong to the navigation
+                // property in i. They can only be filtered when dfj allows a navigation path.
+                if (this.dfe)
+                {
+                    if (leftOperand.D == ms.Gl.MARK_FIELD)
+                    {
+                        ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName());
+                        isBaseColumn = VtN.x(column);
+                        if (!isBaseColumn && hasNavigation)
+                        {
+                            if (this.dfj)
+                            {
+                                usesNavigation = true;
+                                if (!forExpand)
+                                {
+                                    // Outside the expand filter, a navigation column needs its
+                                    // navigation prefix. For example, "Name" under navigation
+                                    // "Orders" becomes "Orders/Name".
+                                    leftOperand.C = this.i + "/" + leftOperand.C;
+                                }
+                            }
+                            else
+                            {
+                                result = ex.skipsql;
+                            }
+                        }
+                        else if (isBaseColumn && !hasNavigation)
+                        {
+                            result = Vjs.ex.handled;
+                        }
+                    }
+
+                    if (rightOperand.D == ms.Gl.MARK_FIELD)
+                    {
+                        ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetRight()).GetColumnName());
+                        isBaseColumn = VtN.x(column);
+                        if (!isBaseColumn && hasNavigation)
+                        {
+                            if (this.dfj)
+                            {
+                                usesNavigation = true;
+                                if (!forExpand)
+                                {
+                                    rightOperand.C = this.i + "/" + rightOperand.C;
+                                }
+                            }
+                            else
+                            {
+                                result = ex.skipsql;
+                            }
+                        }
+                        else if (isBaseColumn && !hasNavigation)
+                        {
+                            forExpand = true;
+                        }
+                    }
+                }
+
+                // A navigation criterion that is already rendered into the expand's own filter is
+                // not repeated in the main filter.
+                if (forExpand && usesNavigation)
+                {
+                    result = ex.handled;
+                }
+
+                if (result == ex.eval)
+                {
+                    string dataType = ResolveOperandType(leftOperand, rightOperand);
+                    string enumType = "";
+                    // Derives an enum type name from the column's data type. The part after the
+                    // last '|' is kept, then everything before ".Edm." is taken. For example,
+                    // "X|Ns.Kind.Edm.Int32" gives "Ns.Kind". String literals compared with such a
+                    // column are formatted as that enum.
+                    if (leftOperand.D == ms.Gl.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
+                    {
+                        enumType = leftOperand.DataType;
+                        if (enumType.IndexOf('|') > -1)
+                        {
+                            enumType = ItW.V(enumType, enumType.LastIndexOf('|') + 1);
+                        }
+
+                        enumType = ItW.V(enumType, 0, enumType.IndexOf(".Edm."));
+                    }
+                    else if (rightOperand.D == ms.Gl.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
+                    {
+                        enumType = rightOperand.DataType;
+                        if (enumType.IndexOf('|') > -1)
+                        {
+                            enumType = ItW.V(enumType, enumType.LastIndexOf('|') + 1);
+                        }
+
+                        enumType = ItW.V(enumType, 0, enumType.IndexOf(".Edm."));
+                    }
+
+                    string text = "";
+                    // A field operand with an empty name yields no text, and only an empty string
+                    // is appended.
+                    if ((leftOperand.D != ms.Gl.MARK_FIELD || !leftOperand.C.Equals("")) && (rightOperand.D != ms.Gl.MARK_FIELD || !rightOperand.C.Equals("")))
+                    {
+                        // IN and NOT IN expand into equalities joined by OR. For example, "Id IN
+                        // (1,2)" becomes "(Id eq 1 or Id eq 2)", and NOT IN wraps the same list in
+                        // "not(...)".
+                        if (rightOperand.l != null && rightOperand.l.f() > 0)
+                        {
+                            ItP alternatives = new ItP();
+                            if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                            {
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                            }
+
+                            ItE<string> values = rightOperand.l.C();
+                            try
+                            {
+                                while (values.MoveNext())
+                                {
+                                    string value = values.Current;
+                                    string formatted = this.K(value, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                    alternatives.lq(((alternatives.T() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
+                                }
+                            }
+                            finally
+                            {
+                                // The enumerator is disposed even if formatting a value throws.
+                                if (values != null)
+                                {
+                                    ((IDisposable)values).Dispose();
+                                }
+                            }
+
+                            if (alternatives.T() > 0)
+                            {
+                                if (criteria.GetOperator() == ComparisonType.NOT_IN)
+                                {
+                                    text = "not(" + alternatives.ToString() + ")";
+                                }
+                                else
+                                {
+                                    text = "(" + alternatives.ToString() + ")";
+                                }
+                            }
+                            else
+                            {
+                                text = alternatives.ToString();
+                            }
+                        }
+                        else if (leftOperand.IsCollection || rightOperand.IsCollection)
+                        {
+                            // Collections whose element type is not an Edm primitive or enum
+                            // cannot be compared inside a lambda. Such a criterion is skipped, or
+                            // rejected with an error when dfg is set.
+                            if (dataType.IndexOf("Edm.") == -1 && AL.fM(enumType))
+                            {
+                                result = ex.skipsql;
+                                if (this.dfg)
+                                {
+                                    throw new bA("500", "Unable to support filtering on collections of complex types.");
+                                }
+                            }
+                            else
+                            {
+                                // The lambda form needs the collection on the left, so the
+                                // operands are swapped and the comparison is mirrored. For
+                                // example, "5 gt Tags" becomes "Tags/any(x: x lt 5)".
+                                if (leftOperand.D != ms.Gl.MARK_FIELD)
+                                {
+                                    eM swap = rightOperand;
+                                    rightOperand = leftOperand;
+                                    leftOperand = swap;
+                                    if (op.Equals("gt"))
+                                    {
+                                        op = "lt";
+                                    }
+                                    else if (op.Equals("ge"))
+                                    {
+                                        op = "le";
+                                    }
+                                    else if (op.Equals("lt"))
+                                    {
+                                        op = "gt";
+                                    }
+                                    else if (op.Equals("le"))
+                                    {
+                                        op = "ge";
+                                    }
+                                }
+
+                                // Inside a lambda, LIKE becomes plain equality. Only a single
+                                // leading and a single trailing '%' are stripped, so "%red%"
+                                // compares to "red".
+                                if (op.Equals("like"))
+                                {
+                                    op = "eq";
+                                    if (rightOperand.D == ms.Gl.STRING_CONSTANT)
+                                    {
+                                        string pattern = rightOperand.C;
+                                        if (pattern.IndexOf('%') == 0)
+                                        {
+                                            pattern = ItW.V(pattern, 1);
+                                        }
+
+                                        if (pattern.IndexOf('%') == pattern.Length - 1)
+                                        {
+                                            pattern = ItW.V(pattern, 0, pattern.Length - 1);
+                                        }
+
+                                        rightOperand.C = pattern;
+                                    }
+                                }
+
+                                text = leftOperand.C + "/" + this.lambdaOperator + "(x: x " + op + " " + this
+                                    .K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "") + ")";
+                            }
+                        }
+                        else if (op.Equals("like"))
+                        {
+                            // When dfh is off, LIKE is not sent and the criterion is filtered
+                            // locally.
+                            if (this.dfh)
+                            {
+                                if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                                {
+                                    leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                }
+
+                                text = this.BuildLikeFilter(leftOperand.C, rightOperand.C);
+                            }
+                            else
+                            {
+                                result = ex.skipsql;
+                                this.filterPushedDown = false;
+                            }
+                        }
+                        else if (op.Equals("booleanformula"))
+                        {
+                            // An empty right value means the left side is itself a boolean
+                            // expression and is used as it stands. Otherwise the text compares
+                            // with "eq".
+                            if (rightOperand.C.Equals(""))
+                            {
+                                text = leftOperand.C;
+                            }
+                            else
+                            {
+                                if (rightOperand.D == ms.Gl.STRING_CONSTANT || rightOperand.D == ms.Gl.NUMERIC_CONSTANT || rightOperand.D == ms.Gl.DATE_CONSTANT || rightOperand.D == ms.Gl.DATETIME_CONSTANT || rightOperand.D == ms.Gl.TIME_CONSTANT)
+                                {
+                                    rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                }
+
+                                text = leftOperand.C + " eq " + rightOperand.C;
+                            }
+                        }
+                        else
+                        {
+                            if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                            {
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                            }
+
+                            if (rightOperand.D == ms.Gl.STRING_CONSTANT || rightOperand.D == ms.Gl.NUMERIC_CONSTANT || rightOperand.D == ms.Gl.DATE_CONSTANT || rightOperand.D == ms.Gl.DATETIME_CONSTANT || rightOperand.D == ms.Gl.TIME_CONSTANT)
+                            {
+                                rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                            }
+
+                            text = leftOperand.C + " " + op + " " + rightOperand.C;
+                        }
+                    }
+
+                    // In navigation_set mode, criteria on navigation columns are wrapped in an
+                    // any() over the navigation property. For example, "Orders/any(Orders: Name eq
+                    // 'x')".
+                    if (hasNavigation && !forExpand && this.a.Equals("navigation_set") && !isBaseColumn)
+                    {
+                        text = this.i + "/any(" + this.i + ": " + text + ")";
+                    }
+
+                    filter.lq(text);
+                }
+            }
+            else
+            {
+                this.filterPushedDown = false;
+            }
+
+            // Every skip, wherever it was set above, also marks the filter as not fully pushed
+            // down.
+            if (result == ex.skipsql)
+            {
+                this.filterPushedDown = false;
+            }
+
+            return result;
+        }
+
+        protected internal virtual bool tO(SqlExpression left, ComparisonType op, SqlExpression right)
+        {
+            bool handled = false;
+            return handled;
+        }
+
+        /// <summary>
+        /// Maps a LIKE pattern to an OData string function, using only '%' at either end. For
+        /// example, "%ab%" gives contains(col,'ab') on version 4 and above, or
+        /// substringof('ab',col) below it. "ab%" gives startswith, "%ab" gives endswith, and
+        /// anything else gives eq. A '%' in the middle is sent literally.
+        /// </summary>
+        private string BuildLikeFilter(string column, string pattern)
+        {
+            string result = "";
+            string value = pattern;
+            if (value.StartsWith("%") && ItW.V(value, 1).EndsWith("%"))
+            {
+                value = ItW.V(value, 1, value.Length - 1);
+                if (this.odataVersion > 3)
+                {
+                    result = "contains(" + column + ",'" + value + "')";
+                }
+                else
+                {
+                    result = "substringof('" + value + "'," + column + ")";
+                }
+            }
+            else if (value.EndsWith("%"))
+            {
+                value = ItW.V(value, 0, value.Length - 1);
+                result = "startswith(" + column + ", '" + value + "')";
+            }
+            else if (value.StartsWith("%"))
+            {
+                value = ItW.V(value, 1);
+                result = "endswith(" + column + ", '" + value + "')";
+            }
+            else
+            {
+                result = column + " eq '" + value + "'";
+            }
+
+            return result;
+        }
+
+        private string ResolveOperandType(eM left, eM right)
+        {
+            string dataType = left.DataType;
+            if (AL.fM(dataType))
+            {
+                dataType = right.DataType;
+            }
+
+            if (AL.fM(dataType))
+            {
+                dataType = right.DataType;
+            }
+
+            if (AL.fM(dataType))
+            {
+                if (right.D == ms.Gl.NUMERIC_CONSTANT || left.D == ms.Gl.NUMERIC_CONSTANT)
+                {
+                    dataType = VtN.j(8);
+                }
+                else
+                {
+                    dataType = VtN.j(16);
+                }
+            }
+
+            return dataType;
+        }
+
+        /// <summary>
+        /// Maps SQL comparison operators to OData ones. IS NULL becomes eq and IS NOT NULL becomes
+        /// ne, since value is null for a NULL literal. IS TRUE becomes a boolean formula. Any other
+        /// IS, IS NOT, or an unlisted operator returns "skipcriteria".
+        /// </summary>
+        protected internal virtual string W(SqlCriteria criteria, string value)
+        {
+            string op = "";
+            if (criteria.GetOperator() == ComparisonType.EQUAL)
+            {
+                op = "eq";
+            }
+            else if (criteria.GetOperator() == ComparisonType.NOT_EQUAL)
+            {
+                op = "ne";
+            }
+            else if (criteria.GetOperator() == ComparisonType.BIGGER)
+            {
+                op = "gt";
+            }
+            else if (criteria.GetOperator() == ComparisonType.BIGGER_EQUAL)
+            {
+                op = "ge";
+            }
+            else if (criteria.GetOperator() == ComparisonType.SMALLER)
+            {
+                op = "lt";
+            }
+            else if (criteria.GetOperator() == ComparisonType.SMALLER_EQUAL)
+            {
+                op = "le";
+            }
+            else if (criteria.GetOperator() == ComparisonType.IS)
+            {
+                if (value == null)
+                {
+                    op = "eq";
+                }
+                else if (value.Equals("TRUE"))
+                {
+                    op = "booleanformula";
+                }
+                else
+                {
+                    op = "skipcriteria";
+                }
+            }
+            else if (criteria.GetOperator() == ComparisonType.IS_NOT)
+            {
+                if (value == null)
+                {
+                    op = "ne";
+                }
+                else
+                {
+                    op = "skipcriteria";
+                }
+            }
+            else if (criteria.GetOperator() == ComparisonType.LIKE)
+            {
+                op = "like";
+            }
+            else if (criteria.GetOperator() == ComparisonType.CONTAINS)
+            {
+                op = "booleanformula";
+            }
+            else if (criteria.GetOperator() == ComparisonType.IN || criteria.GetOperator() == ComparisonType.NOT_IN)
+            {
+                op = "in";
+            }
+            else
+            {
+                op = "skipcriteria";
+            }
+
+            return op;
+        }
+
+        /// <summary>
+        /// Builds a field operand from column metadata. The internal name is preferred over the
+        /// display name. Names starting with "EvdeFen." and pseudo-columns become keyword
+        /// operands, not fields. Dotted paths become slash paths, for example "Address.City"
+        /// becomes "Address/City".
+        /// </summary>
+        private eM ResolveColumnOperand(SqlGeneralColumn column)
+        {
+            eM operand = new eM();
+            operand.D = ms.Gl.MARK_FIELD;
+            ColumnInfo info = ms.A(column.GetColumnName(), this.C);
+            operand.T = info;
+            operand.IsCollection = AL.tH(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
+            operand.DataType = info.GetExtraInfo("other:internaldatatype");
+            string name = info.GetExtraInfo("other:internalcolumnname");
+            if (AL.fM(name))
+            {
+                name = info.GetColumnName();
+            }
+
+            if (name.StartsWith("EvdeFen."))
+            {
+                operand.D = ms.Gl.KEYWORD_TABLE;
+            }
+            else if (name.IndexOf('.') > -1)
+            {
+                name = name.Replace('.', '/');
+            }
+
+            operand.C = name;
+            if (this.IsPseudoColumn(column.GetColumnName()))
+            {
+                operand.D = ms.Gl.KEYWORD_TABLE;
+            }
+
+            return operand;
+        }
+
+        /// <summary>
+        /// Aggregates inside HAVING are resolved to the alias the same aggregate has in SELECT,
+        /// matched through the key that j builds. An aggregate that is missing from SELECT is an
+        /// error, because the $apply output only exposes aliases.
+        /// </summary>
+        private eM ResolveFormulaOperand(SqlFormulaColumn formula, INq<string, string> aliases)
+        {
+            eM operand = new eM();
+            operand.D = ms.Gl.FORMULA;
+            if (!m(formula, this.aggregateFunctions))
+            {
+                operand.C = this.FormatFunction(formula);
+            }
+            else
+            {
+                ItP key = new ItP();
+                j(formula, key);
+                if (aliases.ContainsKey(key.ToString()))
+                {
+                    operand.C = aliases.E(key.ToString());
+                }
+                else
+                {
+                    throw new bA("500", "Unable to resolve a match for the Having element " + formula
+                        .GetAlias() + ". Value must also be specified in SELECT.");
+                }
+            }
+
+            operand.DataType = this.GetFunctionReturnType(formula);
+            return operand;
+        }
+
+        /// <summary>
+        /// Returns "(A,B)" for the groupby transformation, or null when there are no usable
+        /// columns, so that N can test for absence.
+        /// </summary>
+        private static string BuildGroupBy(SqlCollection<SqlExpression> expressions, CP columns, bool quoted, string navigationPath)
+        {
+            ItP groupBy = new ItP();
+            foreach (SqlExpression expression in expressions)
+            {
+                string path = V(expression, columns, quoted, navigationPath);
+                if (!AL.fM(path))
+                {
+                    groupBy.lq((groupBy.T() > 0 ? "," : "")).lq(AL.ff(path));
+                }
+            }
+
+            string result;
+            if (groupBy.T() > 0)
+            {
+                result = "(" + groupBy.ToString() + ")";
+            }
+            else
+            {
+                result = null;
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// Only known plain columns yield a path. Expressions yield null and are left out of
+        /// groupby.
+        /// </summary>
+        public static string V(SqlExpression expression, CP columns, bool quoted, string navigationPath)
+        {
+            string result = null;
+            if (expression is SqlGeneralColumn)
+            {
+                if (((CN<ColumnInfo>)columns).H(((SqlGeneralColumn)expression).GetColumnName()))
+                {
+                    string path = GetColumnPath((SqlGeneralColumn)expression, columns, navigationPath);
+                    if (path == null)
+                    {
+                        path = ((SqlGeneralColumn)expression).GetColumnName();
+                    }
+
+                    result = path;
+                }
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// Builds the HAVING filter. Only used when dfb is set, and it assumes the statement is a
+        /// select. The extra raw builder is thrown away, so a EvdeFen.Filter keyword has no effect
+        /// here.
+        /// </summary>
+        private string BuildHavingFilter(SqlQueryStatement statement)
+        {
+            string having = null;
+            if (this.dfb && ((SqlSelectStatement)statement).GetHavingClause() != null)
+            {
+                INq<string, string> aliases = S(statement.GetColumns(), this.aggregateFunctions);
+                ItP key = new ItP();
+                foreach (SqlColumn column in statement.GetColumns())
+                {
+                    if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, this.aggregateFunctions))
+                    {
+                        j(column, key);
+                        aliases.tk(key.ToString(), column.GetAlias());
+                        key.E(0);
+                    }
+                }
+
+                ItP filter = new ItP();
+
+                this.V(filter, new ItP(), (SqlExpression)((SqlSelectStatement)statement).GetHavingClause(), false, aliases);
+
+                having = filter.ToString();
+            }
+
+            return having;
+        }
+
+        public static INq<string, string> S(SqlCollection<SqlColumn> columns, string[] functions)
+        {
+            INq<string, string> aliases = new INq<string, string>();
+            ItP key = new ItP();
+            foreach (SqlColumn column in columns)
+            {
+                if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, functions))
+                {
+                    j(column, key);
+                    aliases.tk(key.ToString(), column.GetAlias());
+                    key.E(0);
+                }
+            }
+
+            return aliases;
+        }
+
+        /// <summary>
+        /// Builds a textual key for a column or formula. For example, SUM(ROUND(Price)) gives
+        /// "SUM_ROUND_Price". The same key built in SELECT, HAVING and ORDER BY lets their
+        /// aggregates be matched to one alias.
+        /// </summary>
+        public static void j(SqlColumn column, ItP key)
+        {
+            key.lq(column.GetColumnName());
+            if (column is SqlFormulaColumn)
+            {
+                foreach (SqlExpression parameter in ((SqlFormulaColumn)column).GetParameters())
+                {
+                    key.lq("_");
+                    if (parameter is SqlColumn)
+                    {
+                        j((SqlColumn)parameter, key);
+                    }
+                    else if (parameter is SqlValueExpression)
+                    {
+                        key.lq(((SqlValueExpression)parameter)
+                            .GetParameterValueAsString());
+                    }
+                }
+            }
+        }
+
+        private string FormatFunction(SqlFormulaColumn formula)
+        {
+            string text = this.AppendFunction(new ItP(), formula);
+            return text;
+        }
+
+        /// <summary>
+        /// Renders a formula as OData function text. Supplying more arguments than the function's
+        /// parameter list allows is an error, and an unlisted function has zero parameters.
+        /// </summary>
+        private string AppendFunction(ItP builder, SqlFormulaColumn formula)
+        {
+            string functionName = this.MapFunctionName(formula.GetColumnName());
+            string[] parameterTypes = GetParameterTypes(functionName);
+            if (formula.GetParameters().Size() > parameterTypes.Length)
+            {
+                string code = "SQL Exception";
+                string message = "The function {0} has too many inputs. Input a maximum of {1} inputs.";
+                object[] arguments = new object[2];
+                arguments[0] = formula.GetColumnName();
+                arguments[1] = parameterTypes.Length;
+                throw gEV.V(code, message, arguments);
+            }
+
+            builder.lq((!functionName.Equals("expr") ? functionName : "")).lq("(");
+            // contains and substringof take their arguments in opposite order. When the SQL name
+            // differs from the mapped name, the two arguments are swapped.
+            if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.tS("substringof", formula
+                .GetColumnName())) || (functionName.Equals("substringof") && AL.tS("contains", formula.GetColumnName()))))
+            {
+                this.AppendFunctionArgument(formula.GetParameters().Get(1), parameterTypes[1], builder);
+                builder.lq(", ");
+                this.AppendFunctionArgument(formula.GetParameters().Get(0), parameterTypes[0], builder);
+            }
+            else if (formula.GetParameters().Size() == 3 && (functionName.Equals("expr")))
+            {
+                this.AppendArithmetic(builder, formula, formula.GetParameters().Get(1), formula.GetParameters().Get(0), formula.GetParameters()
+                    .Get(2));
+            }
+            else
+            {
+                for (int index = 0; index < formula.GetParameters().Size(); index++)
+                {
+                    if (index > 0)
+                    {
+                        builder.lq(", ");
+                    }
+
+                    this.AppendFunctionArgument(formula.GetParameters().Get(index), parameterTypes[index], builder);
+                }
+            }
+
+            builder.lq(")");
+            string text = builder.ToString();
+            return text;
+        }
+
+        private void AppendFunctionArgument(SqlExpression argument, string parameterType, ItP builder)
+        {
+            if (argument is SqlFormulaColumn)
+            {
+                builder.lq(this.FormatFunction((SqlFormulaColumn)argument));
+            }
+            else if (argument is SqlGeneralColumn)
+            {
+                builder.lq(GetColumnPath((SqlGeneralColumn)argument, this.C, this.i));
+            }
+            else if (argument is SqlValueExpression)
+            {
+                string value = ((SqlValueExpression)argument)
+                    .GetParameterValueAsString();
+                if (parameterType.Equals("datatype"))
+                {
+                    value = VjA.p(value);
+                    builder.lq(value);
+                }
+                else
+                {
+                    builder.lq(this.K(value, parameterType, ""));
+                }
+            }
+            else if (argument is SqlCriteria)
+            {
+                this.V(builder, null, argument, false, null);
+            }
+        }
+
+        /// <summary>
+        /// avg becomes average. A top-level COUNT() or COUNT(col) becomes $count. DISTINCT inside
+        /// COUNT becomes countdistinct. The result is lower-cased.
+        /// </summary>
+        private static string GetAggregateName(SqlFormulaColumn formula, SqlFormulaColumn parent)
+        {
+            string name = formula.GetColumnName();
+            if (AL.tS(formula.GetColumnName(), "avg"))
+            {
+                name = "average";
+            }
+            else if (parent == null && AL.tS(formula.GetColumnName(), "count") && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlGeneralColumn))))
+            {
+                name = "$count";
+            }
+            else if (AL.tS(formula.GetColumnName(), "distinct") && parent != null && AL.tS("count", parent.GetColumnName()))
+            {
+                name = "countdistinct";
+            }
+
+            string result = name.ToLower();
+            return result;
+        }
+
+        /// <summary>
+        /// Follows the version's naming: "contains" below version 4 and "substringof" from version
+        /// 4 on are each swapped for the other. SQL names such as len and upper map to length and
+        /// toupper.
+        /// </summary>
+        private string MapFunctionName(string name)
+        {
+            name = NormalizeFunctionName(name, true);
+            if (this.odataVersion < 4)
+            {
+                if (name.Equals("contains"))
+                {
+                    name = "substringof";
+                }
+            }
+            else if (name.Equals("substringof"))
+            {
+                name = "contains";
+            }
+
+            if (name.Equals("charindex"))
+            {
+                name = "indexof";
+            }
+            else if (name.Equals("len"))
+            {
+                name = "length";
+            }
+            else if (name.Equals("lower"))
+            {
+                name = "tolower";
+            }
+            else if (name.Equals("upper"))
+            {
+                name = "toupper";
+            }
+
+            return name;
+        }
+
+        /// <summary>
+        /// Compares against O. Unknown names throw when asked to, and otherwise return an empty
+        /// string.
+        /// </summary>
+        private static string NormalizeFunctionName(string name, bool throwIfUnknown)
+        {
+            name = name.ToLower();
+            bool known = false;
+            foreach (string function in O)
+            {
+                if (AL.tS(function, name))
+                {
+                    known = true;
+                    break;
+                }
+            }
+
+            if (!known && throwIfUnknown)
+            {
+                string code = "SQL Exception";
+                string message = "The function {0} is not a recognized OData function.";
+                object[] arguments = new object[1];
+                arguments[0] = name;
+                throw gEV.V(code, message, arguments);
+            }
+
+            string result;
+            if (!known)
+            {
+                result = "";
+            }
+            else
+            {
+                result = name;
+            }
+
+            return result;
+        }
+
+        /// <summary>
+        /// Parameter types drive literal formatting. Date parts take datetimeoffset from version 4
+        /// on and datetime before it. An empty result means the function takes no arguments.
+        /// </summary>
+        private string[] GetParameterTypes(string name)
+        {
+            string[] types = new string[0];
+            name = name.ToLower();
+            if (!(name.Equals("now") || name.Equals("maxdatetime") || name.Equals("mindatetime")))
+            {
+                if (name.Equals("length") || name.Equals("tolower") || name.Equals("toupper") || (name.Equals("trim") || name.Equals("len")))
+                {
+                    types = new string[]
+                    {
+                        "edm.string"
+                    };
+                }
+                else if (name.Equals("substringof") || name.Equals("startswith") || name.Equals("indexof") || name.Equals("endswith") || name.Equals("contains") || name.Equals("concat") || name.Equals("charindex"))
+                {
+                    types = new string[]
+                    {
+                        "edm.string",
+                        "edm.string"
+                    };
+                }
+                else if (name.Equals("replace"))
+                {
+                    types = new string[]
+                    {
+                        "edm.string",
+                        "edm.string",
+                        "edm.string"
+                    };
+                }
+                else if (name.Equals("substring"))
+                {
+                    types = new string[]
+                    {
+                        "edm.string",
+                        "edm.int",
+                        "edm.int"
+                    };
+                }
+                else if (name.Equals("day") || name.Equals("hour") || name.Equals("minute") || name.Equals("month") || name.Equals("second") || name.Equals("year") || name.Equals("fractionalseconds") || name.Equals("totaloffsetminutes") || name.Equals("date") || name.Equals("time"))
+                {
+                    if (this.odataVersion >= 4)
+                    {
+                        types = new string[]
+                        {
+                            "edm.datetimeoffset"
+                        };
+                    }
+                    else
+                    {
+                        types = new string[]
+                        {
+                            "edm.datetime"
+                        };
+                    }
+                }
+                else if (name.Equals("round") || name.Equals("floor") || (name.Equals("ceiling")))
+                {
+                    types = new string[]
+                    {
+                        "edm.double"
+                    };
+                }
+                else if (name.Equals("isof") || name.Equals("cast"))
+                {
+                    types = new string[]
+                    {
+                        "expression",
+                        "datatype"
+                    };
+                }
+                else if (name.Equals("totalseconds"))
+                {
+                    types = new string[]
+                    {
+                        "edm.duration"
+                    };
+                }
+                else if (name.Equals("geo.distance") || name.Equals("geo.intersects"))
+                {
+                    types = new string[]
+                    {
+                        "edm.geometrypoint",
+                        "edm.geometrypoint"
+                    };
+                }
+                else if (name.Equals("geo.length"))
+                {
+                    types = new string[]
+                    {
+                        "edm.geometrylinestring"
+                    };
+                }
+                else if (name.Equals("expr"))
+                {
+                    types = new string[]
+                    {
+                        "edm.double",
+                        "edm.string",
+                        "edm.double"
+                    };
+                }
+            }
+
+            return types;
+        }
+
+        /// <summary>
+        /// Return types decide how literals compared with the function are formatted. Unlisted
+        /// names default to edm.string.
+        /// </summary>
+        private string GetFunctionReturnType(SqlFormulaColumn formula)
+        {
+            string name = formula.GetColumnName();
+            name = name.ToLower();
+            string type = "edm.string";
+            if (name.Equals("substringof") || (name.Equals("endswith")) || (name.Equals("startswith")) || (name.Equals("isof")) || (name.Equals("contains")) || (name.Equals("geo.intersects")))
+            {
+                type = "edm.boolean";
+            }
+            else if (name.Equals("length") || name.Equals("indexof") || name.Equals("day") || name.Equals("hour") || name.Equals("minute") || name.Equals("month") || name.Equals("second") || name.Equals("year") || name.Equals("totaloffsetminutes") || name.Equals("charindex") || (name.Equals("len")))
+            {
+                type = "edm.int";
+            }
+            else if (name.Equals("replace") || (name.Equals("substring")) || (name.Equals("tolower")) || (name.Equals("toupper")) || (name.Equals("trim")) || (name.Equals("concat")))
+            {
+                type = "edm.string";
+            }
+            else if (name.Equals("totalseconds") || (name.Equals("fractionalseconds")))
+            {
+                type = "edm.decimal";
+            }
+            else if (name.Equals("geo.distance") || (name.Equals("geo.length")))
+            {
+                type = "edm.double";
+            }
+            else if (name.Equals("date"))
+            {
+                type = "edm.date";
+            }
+            else if (name.Equals("now") || name.Equals("maxdatetime") || name.Equals("mindatetime"))
+            {
+                type = "edm.datetimeoffset";
+            }
+            else if (name.Equals("time"))
+            {
+                type = "edm.timeofday";
+            }
+            else if (name.Equals("round") || (name.Equals("floor")) || (name.Equals("ceiling")))
+            {
+                // Rounding keeps a double or decimal input type, and any other input type becomes
+                // edm.double.
+                if (formula.GetParameters().Size() > 0 && (formula.GetParameters().Get(0) is SqlGeneralColumn))
+                {
+                    type = this.GetColumnDataType(((SqlGeneralColumn)formula.GetParameters().Get(0)).GetColumnName());
+                }
+                else if (formula.GetParameters().Size() > 0 && (formula.GetParameters().Get(0) is SqlFormulaColumn))
+                {
+                    type = this.GetFunctionReturnType((SqlFormulaColumn)formula.GetParameters().Get(0));
+                }
+
+                type = type.ToLower();
+                if (!type.Equals("edm.double") && !type.Equals("edm.decimal"))
+                {
+                    type = "edm.double";
+                }
+            }
+            else if (name.Equals("expr"))
+            {
+                type = this.GetExpressionType(formula);
+            }
+            else if (name.Equals("avg") || (name.Equals("min")) || (name.Equals("max")) || (name.Equals("sum")) || name.Equals("count"))
+            {
+                type = this.GetAggregateReturnType(formula);
+            }
+            else if (name.Equals("cast") && formula.GetParameters().Size() == 2 && ((formula.GetParameters().Get(1) is SqlValueExpression)))
+            {
+                type = VjA.p(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
+                type = type.ToLower();
+            }
+
+            return type;
+        }
+
+        /// <summary>
+        /// SUM of a non-floating type becomes edm.int64, and AVG of one becomes edm.double. MIN and
+        /// MAX keep the argument's type. COUNT stays edm.int.
+        /// </summary>
+        private string GetAggregateReturnType(SqlFormulaColumn formula)
+        {
+            string type = "edm.int";
+            if (!AL.tS(formula.GetColumnName(), "count") && (AL.tS("min", formula.GetColumnName()) || AL.tS("max", formula.GetColumnName()) || (AL.tS("sum", formula.GetColumnName())) || AL.tS("avg", formula.GetColumnName())))
+            {
+                if (formula.GetParameters().Size() > 0)
+                {
+                    SqlExpression parameter = formula.GetParameters().Get(0);
+                    if ((parameter is SqlFormulaColumn))
+                    {
+                        type = this.GetFunctionReturnType((SqlFormulaColumn)parameter);
+                    }
+                    else if ((parameter is SqlGeneralColumn))
+                    {
+                        type = this.GetColumnDataType(((SqlGeneralColumn)parameter).GetColumnName());
+                    }
+                    else if ((parameter is SqlValueExpression))
+                    {
+                        type = VjA.S(((SqlValueExpression)parameter)
+                            .GetParameterDataType());
+                    }
+                }
+
+                if (AL.tS("sum", formula.GetColumnName()))
+                {
+                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    {
+                        type = "edm.int64";
+                    }
+                }
+                else if (AL.tS("avg", formula.GetColumnName()))
+                {
+                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    {
+                        type = "edm.double";
+                    }
+                }
+            }
+
+            return type;
+        }
+
+        protected internal virtual string K(string value, string dataType, string enumType)
+        {
+            string formatted = gEd.T(dataType, value, this.odataVersion, enumType, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.X, false, this.dff);
+            return formatted;
+        }
+
+        private bool IsPseudoColumn(string columnName)
+        {
+            bool isPseudo = false;
+            if (((CN<ColumnInfo>)this.C).H(columnName))
+            {
+                isPseudo = AL.tH(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
+            }
+
+            return isPseudo;
+        }
+
+        /// <summary>
+        /// Keyword columns are internal names starting with "EvdeFen." or columns flagged as
+        /// pseudo-columns. They are never selected.
+        /// </summary>
+        protected internal virtual bool jQ(string columnName)
+        {
+            bool isKeyword = false;
+            string internalName = mm(columnName, this.C);
+            if (internalName.StartsWith("EvdeFen."))
+            {
+                isKeyword = true;
+            }
+            else if (((CN<ColumnInfo>)this.C).H(columnName) && AL.tH(this.C.r(columnName).GetExtraInfo
+                ("ispseudocolumn"), false))
+            {
+                isKeyword = true;
+            }
+
+            return isKeyword;
+        }
+
+        private string GetColumnDataType(string columnName)
+        {
+            string dataType = "";
+            ColumnInfo column = ms.A(columnName, this.C);
+            if (column != null)
+            {
+                dataType = this.GetInternalDataType(column);
+            }
+
+            return dataType;
+        }
+
+        private string GetInternalDataType(ColumnInfo column)
+        {
+            string dataType = "";
+            if (column != null)
+            {
+                dataType = column.GetExtraInfo("other:internaldatatype");
+            }
+
+            return dataType;
+        }
+
+        protected internal static string mm(string columnName, CP columns)
+        {
+            string internalName = columnName;
+            ColumnInfo column = ms.A(columnName, columns);
+            if (column != null)
+            {
+                internalName = VtN.m(column);
+            }
+
+            return internalName;
+        }
+
+        /// <summary>
+        /// Prefixes non-base columns with the navigation path and turns dots into slashes. For
+        /// example, "City" under "Orders" gives "Orders/City".
+        /// </summary>
+        private static string GetColumnPath(SqlGeneralColumn column, CP columns, string navigationPath)
+        {
+            string path = null;
+            if (AL.fM(navigationPath))
+            {
+                path = mm(column.GetColumnName(), columns);
+            }
+            else
+            {
+                ColumnInfo info = ms.A(column.GetColumnName(), columns);
+                if ((VtN.x(info)))
+                {
+                    path = mm(column.GetColumnName(), columns);
+                }
+                else
+                {
+                    path = navigationPath + "/" + mm(column.GetColumnName(), columns);
+                }
+            }
+
+            string result = path.Replace('.', '/');
+            return result;
+        }
+
+        /// <summary>
+        /// Empty values add nothing. A '/' goes between transformations but not before the first
+        /// one.
+        /// </summary>
+        private static void AppendTransformation(ItP builder, string name, string value)
+        {
+            if (!AL.fM(value))
+            {
+                builder.lq((builder.T() > 0 ? "/" : "")).lq(name)
+                    .lq("(").lq(value).lq(")");
+            }
+        }
+
+        private void AppendArithmetic(ItP builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
+        {
+            string op = this.GetArithmeticOperator(operatorExpression);
+            Vjs.eJ left = this.DescribeOperand(leftOperand, "edm.double");
+            Vjs.eJ right = this.DescribeOperand(rightOperand, "edm.double");
+            this.AlignTypes(left, right);
+            this.AppendFunctionArgument(leftOperand, left.DataType, builder);
+            builder.lq(" ").lq(op).lq(" ");
+            this.AppendFunctionArgument(rightOperand, right.DataType, builder);
+        }
+
+        /// <summary>
+        /// A literal (not fixed) adopts a type combined with the fixed side, so that for example 2
+        /// * Price is formatted to match Price's type.
+        /// </summary>
+        private void AlignTypes(Vjs.eJ left, Vjs.eJ right)
+        {
+            if (!left.IsFixed && right.IsFixed)
+            {
+                left.DataType = VjA.K(left.DataType, right.DataType);
+            }
+            else if (left.IsFixed && !right.IsFixed)
+            {
+                right.DataType = VjA.K(left.DataType, right.DataType);
+            }
+        }
+
+        /// <summary>
+        /// round, floor, ceiling and expr results can follow their input type, so they are not
+        /// fixed. Other functions have a fixed return type.
+        /// </summary>
+        private static bool HasFixedType(SqlFormulaColumn formula)
+        {
+            bool isFixed = true;
+            if (AL.tS(formula.GetColumnName(), "round") || AL.tS(formula.GetColumnName(), "floor") || AL.tS(formula.GetColumnName(), "ceiling") || AL.tS(formula.GetColumnName(), "expr"))
+            {
+                isFixed = false;
+            }
+
+            return isFixed;
+        }
+
+        private string GetExpressionType(SqlFormulaColumn formula)
+        {
+            Vjs.eJ left = null;
+            string op = null;
+            Vjs.eJ right = null;
+            if (formula.GetParameters().Size() >= 1)
+            {
+                op = this.GetArithmeticOperator(formula.GetParameters().Get(0));
+            }
+
+            if (formula.GetParameters().Size() >= 2)
+            {
+                left = this.DescribeOperand(formula.GetParameters().Get(1), "edm.double");
+            }
+
+            if (formula.GetParameters().Size() >= 3)
+            {
+                right = this.DescribeOperand(formula.GetParameters().Get(2), "edm.double");
+            }
+
+            string type = this.GetArithmeticType(left, op, right);
+            return type;
+        }
+
+        /// <summary>
+        /// Result type of arithmetic. add and sub keep the common type, or else the fixed side's
+        /// type. mul and div prefer a floating type, with div falling back to Edm.Double. mod gives
+        /// Edm.Int32 for a floating left side and otherwise keeps the left type.
+        /// </summary>
+        private string GetArithmeticType(Vjs.eJ left, string op, Vjs.eJ right)
+        {
+            string type = "Edm.Double";
+            if (left != null && right != null && op != null)
+            {
+                if (op.Equals("add") || (op.Equals("sub")))
+                {
+                    if (AL.tS(left.DataType, right.DataType))
+                    {
+                        type = left.DataType;
+                    }
+                    else if (left.IsFixed)
+                    {
+                        type = left.DataType;
+                    }
+                    else
+                    {
+                        type = right.DataType;
+                    }
+                }
+                else if (op.Equals("mul"))
+                {
+                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    {
+                        if (AL.tS(left.DataType, right.DataType))
+                        {
+                            type = left.DataType;
+                        }
+                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        {
+                            if (left.IsFixed)
+                            {
+                                type = left.DataType;
+                            }
+                            else if (right.IsFixed)
+                            {
+                                type = right.DataType;
+                            }
+                            else
+                            {
+                                type = "Edm.Double";
+                            }
+                        }
+                    }
+                    else
+                    {
+                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        {
+                            type = right.DataType;
+                        }
+                        else
+                        {
+                            type = VjA.K(left.DataType, right.DataType);
+                        }
+                    }
+                }
+                else if (op.Equals("div"))
+                {
+                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    {
+                        if (AL.tS(left.DataType, right.DataType))
+                        {
+                            type = left.DataType;
+                        }
+                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        {
+                            if (left.IsFixed)
+                            {
+                                type = left.DataType;
+                            }
+                            else if (right.IsFixed)
+                            {
+                                type = right.DataType;
+                            }
+                            else
+                            {
+                                type = "Edm.Double";
+                            }
+                        }
+                    }
+                    else
+                    {
+                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        {
+                            type = right.DataType;
+                        }
+                        else
+                        {
+                            type = "Edm.Double";
+                        }
+                    }
+                }
+                else if (op.Equals("mod"))
+                {
+                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    {
+                        type = "Edm.Int32";
+                    }
+                    else
+                    {
+                        type = left.DataType;
+                    }
+                }
+            }
+
+            return type;
+        }
+
+        private string GetArithmeticOperator(SqlExpression expression)
+        {
+            string op = null;
+            if (expression is SqlValueExpression)
+            {
+                string symbol = ((SqlValueExpression)expression)
+                    .GetParameterValueAsString();
+                if (symbol.Equals("*"))
+                {
+                    op = "mul";
+                }
+                else if (symbol.Equals("/"))
+                {
+                    op = "div";
+                }
+                else if (symbol.Equals("%"))
+                {
+                    op = "mod";
+                }
+                else if (symbol.Equals("+"))
+                {
+                    op = "add";
+                }
+                else if (symbol.Equals("-"))
+                {
+                    op = "sub";
+                }
+            }
+
+            return op;
+        }
+
+        private Vjs.eJ DescribeOperand(SqlExpression expression, string defaultType)
+        {
+            Vjs.eJ operand = null;
+            if (expression is SqlFormulaColumn)
+            {
+                operand = new Vjs.eJ();
+                operand.DataType = this.GetFunctionReturnType((SqlFormulaColumn)expression);
+                operand.IsFixed = HasFixedType((SqlFormulaColumn)expression);
+            }
+            else if ((expression is SqlGeneralColumn) && !(expression is SqlWildcardColumn))
+            {
+                operand = new Vjs.eJ();
+                operand.DataType = this.GetColumnDataType(((SqlGeneralColumn)expression).GetColumnName());
+                operand.IsFixed = true;
+            }
+            else if (expression is SqlValueExpression)
+            {
+                operand = new Vjs.eJ();
+                operand.DataType = VjA.S(((SqlValueExpression)expression)
+                    .GetParameterDataType());
+                operand.IsFixed = false;
+            }
+
+            return operand;
+        }
+
+        private double odataVersion = 3;
+        private string lambdaOperator = "any";
+        private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
+        private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
+        private string dateFormat = "yyyy-MM-dd";
+        private string timeFormat = "HH:mm:ss";
+        protected internal string d = "";
+        private string selectClause = "";
+        private string filterClause = "";
+        private string orderByClause = "";
+        private string expandClause = "";
+        protected internal Vjs.eD dev = new Vjs.eD();
+        private string[] aggregateFunctions = Vtd.dcu;
+        private Vjs.eK countMode = Vjs.eK.calcNone;
+        protected internal CP C = null;
+        private INb<string> customFilterColumns = null;
+        private Vjs.ei applyParts = new Vjs.ei();
+        private Vjs.eC keyLookup = new Vjs.eC();
+        private bool filterPushedDown = true;
+        protected internal string i = "";
+        protected internal string a = "";
+        protected internal string X = null;
+        protected internal bool dfb = false;
+        protected internal bool dfc = false;
+        protected internal bool dfd = false;
+        protected internal bool dfe = false;
+        protected internal bool dff = false;
+        protected internal bool dfg = false;
+        protected internal bool dfh = true;
+        protected internal bool dfi = false;
+        protected internal bool dfj = true;
+        protected internal bool M = false;
+        protected internal bool dfk = true;
+        public static string[] O = new string[]
+        {
+            "CAST",
+            "CEILING",
+            "CHARINDEX",
+            "CONCAT",
+            "CONTAINS",
+            "COUNT",
+            "DATE",
+            "DAY",
+            "ENDSWITH",
+            "EXPR",
+            "FLOOR",
+            "FRACTIONALSECONDS",
+            "GEO.DISTANCE",
+            "GEO.INTERSECTS",
+            "GEO.LENGTH",
+            "HOUR",
+            "INDEXOF",
+            "ISOF",
+            "LEN",
+            "LENGTH",
+            "LOWER",
+            "MAXDATETIME",
+            "MINDATETIME",
+            "MINUTE",
+            "MONTH",
+            "NOW",
+            "REPLACE",
+            "ROUND",
+            "SECOND",
+            "STARTSWITH",
+            "SUBSTRING",
+            "SUBSTRINGOF",
+            "TIME",
+            "TRIM",
+            "TOLOWER",
+            "TOTALOFFSETMINUTES",
+            "TOTALSECONDS",
+            "TOUPPER",
+            "UPPER",
+            "YEAR"
+        };
+        public Vjs()
+        {
+        }
+
+        internal sealed class eM : Xu
+        {
+            public string DataType = "";
+            public bool IsCollection = false;
+            public eM()
+            {
+            }
+        }
+
+        protected internal sealed class eD
+        {
+            public ItP m = new ItP();
+            public ItP b = new ItP();
+            public eD()
+            {
+            }
+        }
+
+        internal sealed class eJ
+        {
+            public string DataType = null;
+            public bool IsFixed = false;
+            public eJ()
+            {
+            }
+        }
+
+        protected internal sealed class ei
+        {
+            public bool HasNoTransformations()
+            {
+                bool empty = this.Compute == null && this.Filter == null && this.GroupBy == null && this.Having == null;
+                return empty;
+            }
+
+            public string Aggregate = null;
+            public string Compute = null;
+            public string Filter = null;
+            public string GroupBy = null;
+            public string Having = null;
+            public ei()
+            {
+            }
+        }
+
+        protected internal sealed class eC
+        {
+            /// <summary>
+            /// Counted only once, while the count is still 0. Keys whose internal name starts with
+            /// "EvdeFen." are excluded.
+            /// </summary>
+            public void CountKeyColumns(ColumnInfo[] columns)
+            {
+                if (this.KeyColumnCount == 0)
+                {
+                    foreach (ColumnInfo column in columns)
+                    {
+                        if (column.GetIsKey() && (AL.fM(column.GetExtraInfo("other:internalcolumnname")) || !column.GetExtraInfo("other:internalcolumnname").StartsWith("EvdeFen.")))
+                        {
+                            this.KeyColumnCount++;
+                        }
+                    }
+                }
+            }
+
+            /// <summary>
+            /// A key path is built only when every key column matched exactly once. One key gives
+            /// "Orders(5)". Several keys give "Orders(A=1,B=2)", sorted by ordinal comparison when
+            /// sortKeys is set. Without a resourcePath, the path is baseUrl joined to entitySet
+            /// with one '/'.
+            /// </summary>
+            public string BuildKeyPath(string baseUrl, string entitySet, string resourcePath, string valueFormat, double version, bool formatFlag, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool sortKeys)
+            {
+                if (AL.fM(resourcePath))
+                {
+                    resourcePath = baseUrl + (baseUrl.EndsWith("/") ? "" : "/") + entitySet;
+                }
+
+                ItP keyPath = new ItP();
+                if (this.KeyValues != null && this.KeyValues.m() > 0 && this.KeyValues.m() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
+                {
+                    string[] sortedKeys = null;
+                    if (sortKeys)
+                    {
+                        sortedKeys = new string[this.KeyValues.m()];
+                    }
+
+                    int keyIndex = 0;
+                    keyPath.lq(resourcePath).lq("(");
+                    IOF iterator = this.KeyValues.I();
+                    bool first = true;
+                    while (iterator.nM())
+                    {
+                        ColumnInfo column = (ColumnInfo)iterator.nd();
+                        string dataType = column.GetExtraInfo("other:internaldatatype");
+                        string name = column.GetExtraInfo("other:internalcolumnname");
+                        if (AL.fM(name))
+                        {
+                            name = column.GetColumnName();
+                        }
+
+                        if (AL.fM(dataType))
+                        {
+                            dataType = VjA.S(column.GetDataType());
+                        }
+
+                        if (this.KeyValues.m() > 1)
+                        {
+                            if (!sortKeys)
+                            {
+                                keyPath.lq((first ? "" : ",")).lq(name).lq("=").lq(gEd
+                                    .H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                            }
+                            else
+                            {
+                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + gEd.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
+                            }
+                        }
+                        else
+                        {
+                            keyPath.lq(gEd.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                        }
+
+                        first = false;
+                    }
+
+                    if (sortKeys)
+                    {
+                        Array.Sort(sortedKeys, StringComparer.Ordinal);
+                        for (int index = 0; index < sortedKeys.Length; index++)
+                        {
+                            keyPath.lq((index > 0 ? "," : "")).lq(sortedKeys[index]);
+                        }
+                    }
+
+                    keyPath.lq(")");
+                }
+
+                string result = keyPath.ToString();
+                return result;
+            }
+
+            public int KeyColumnCount = 0;
+            public int MatchedKeyCount = 0;
+            public INq<ColumnInfo, string> KeyValues = new INq<ColumnInfo, string>();
+            public eC()
+            {
+            }
+        }
+    }
+}

@@ -1,0 +1,630 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+    internal class VtL : VtN, IW, HV {
+        public void R(IKd h) {
+            L(h);
+            T(h);
+        }
+        public void T(IKd h) {
+            if (ddq == null)
+                ddq = new Vjs();
+            if (AL.fM(X))
+                X = w.nX("url");
+            dea = ddd.eP("SupportsFormulas", dea);
+            ddq.PF(ddd.eP("UseGMT", false));
+            ddq.PQ(ddd.eP("convertdatetimetogmt", false) || ddd.eP("ConvertToGMT", false));
+            ddq.L(f());
+            ddq.E(I());
+            ddq.G(base.Q());
+            ddq.PP(ddg);
+            ddq.Pc(dea);
+            ddq.Pm(ddj);
+            ddq.Pd(ddd.eP("SupportsGetOnPKFilter", true));
+            if (!ddx)
+                ddx = ddd.eP("UseClientSidePaging", false);
+            bool isNavigation = false;
+            parser = (SqlParser)h.nn("query");
+            TableInfo table = ms.Y(h, parser.GetSelect().GetTableName(), true);
+            String entitySet = null;
+            if (AL.fM(ddt))
+                w.yh("entityset", entitySet = table.GetTableName());
+            else
+                w.yh("entityset", entitySet = ddt);
+            ColumnInfo[] columns = ms.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
+            if (AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
+                isNavigation = true;
+                dda = false;
+            }
+            ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
+            ddq.Y(ms.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
+            ddq.j(W() + "");
+            ddq.m(Vtd.K(ddd, X));
+            ddq.B(Vtd.G(ddd, X));
+            w.yh("useidurl", "" + dda);
+            string kind = "Collection";
+            bool parentIsSingle = false;
+            if (!isNavigation) {
+                kind = AL.fM(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
+                w.yh("parentType", kind);
+            }
+            bool hasUrl = false;
+            bool parentFiltered = false;
+            w.yh("urltype", "search");
+            if (!AL.fM(h.nU("id")) && dda) {
+                w.yh("url", h.nU("id"));
+                w.yh("urltype", "id");
+                hasUrl = true;
+                ddx = false;
+                ddu = false;
+                U = false;
+                l = false;
+            } else {
+                if (isNavigation) {
+                    ddq.Pj(true);
+                    ddq.PO(table.GetExtraInfo("other:TableKind"));
+                    kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
+                    w.yh("navigationType", kind);
+                    parentIsSingle = AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false);
+                    if (!parentIsSingle)
+                        w.yh("parentType", "EntitySet");
+                    else
+                        w.yh("parentType", kind.Equals("Collection") ? "EntitySet" : "Singleton");
+                    hasUrl = parentFiltered = ApplyParentFilter(h, w, table, columns, parser.GetSelect());
+                    if (!parentFiltered && !parentIsSingle) {
+                        String tableHref = table.GetExtraInfo("other:TableHref");
+                        ddq.PY(ItW.V(tableHref, tableHref.LastIndexOf('/') + 1));
+                        SetParentIds(columns, w);
+                    }
+                }
+            }
+            // Only the values "Entity" and "Singelton" count here. kind is otherwise set to
+            // "Singleton", which does not match the second string.
+            bool isEntity = kind.Equals("Entity") || kind.Equals("Singelton");
+            // Query options survive only for a collection, for a navigation whose parent is a
+            // collection or has been filtered, or for a filtered parent that is not a single
+            // entity. Any other case clears ordering, top, skip and client paging.
+            bool keepQueryOptions = (parentFiltered || isNavigation || !isEntity)
+                && (parentFiltered || !isNavigation || !AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false))
+                && (!parentFiltered || !isEntity);
+            if (!keepQueryOptions) {
+                ddu = false;
+                U = false;
+                l = false;
+                ddx = false;
+            }
+            ddq.Q(parser.GetSelect());
+            MapColumns(w, columns, isNavigation);
+            String idUrl = ddq.o(X, entitySet, table.GetExtraInfo("other:TableHref"));
+            String countMode = ddq.V();
+            // A count-only request turns off select, order, top and skip. idUrl is blanked only
+            // when it is non-empty, so a count is never sent to a single-entity URL.
+            if (AL.tS(countMode, "CountOnly")) {
+                base.q = false;
+                ddu = false;
+                l = false;
+                U = false;
+                if (!AL.fM(idUrl))
+                    idUrl = "";
+            }
+            LV pageProvider = (LV)h.nn("pageprovider");
+            pageIndex = 0;
+            // A top value is sent only when the query has a LIMIT, top is allowed, ddq.H() holds
+            // and the table is not a navigation. Otherwise limit stays 0 and later checks treat it
+            // as unlimited.
+            limit = U && ddq.H() && !isNavigation && parser.GetSelect().GetLimit() > -1 ? parser.GetSelect().GetLimit() : 0;
+            int pageSize = -1;
+            String apply = ddq.N();
+            // The key URL is used only for a plain search with no aggregation, no preset url in
+            // ddr, filtering still on and a non-empty idUrl from the key lookup.
+            bool useIdUrl = AL.fM(apply) && s && !AL.fM(idUrl) && AL.fM(ddr) && "search".Equals(w.nX("urltype"));
+            if (ddx && !useIdUrl) {
+                pageSize = ddd.G("PageSize", 1000);
+                deb = 0;
+                if (pageProvider is LO) {
+                    usesPageProvider = true;
+                    // Without a next-row token the provider is only set up for its first call
+                    // (size and a starting token) and the method returns before any URL or query
+                    // option is built.
+                    if (AL.fM(h.nU("rows@next"))) {
+                        ((LO)pageProvider).Q(false);
+                        ((LO)pageProvider).r(pageSize);
+                        ((LO)pageProvider).UM("foo");
+                        return;
+                    } else {
+                        int[] offsetOut = new int[1];
+                        // LO.W parses the page token into a start offset (returned) and a page
+                        // size (written to offsetOut[0]), so both deb and pageSize come from the
+                        // same token.
+                        deb = LO.W(h.nU("rows@next"), offsetOut);
+                        pageSize = offsetOut[0];
+                    }
+                }
+            }
+            if (!AL.fM(h.nU("directurl"))) {
+                w.yh("directurl", h.nU("directurl"));
+                w.yh("url", h.nU("directurl"));
+                w.yh("urltype", "direct");
+                if (!AL.fM(h.nU("urltype")))
+                    w.yh("urltype", h.nU("urltype"));
+                hasUrl = true;
+            }
+            if (!AL.fM(h.nU("rows@next")) && !(pageProvider is LO)) {
+                String nextRows = h.nU("rows@next");
+                pageIndex = 0;
+                if (limit > 0)
+                    dcz = true;
+                // A token such as "2|url" carries a page index before the first pipe. Tokens that
+                // start with rabbithole= or cdataoffset= keep their pipes, because there the pipe
+                // separates parts of the token itself.
+                if (!nextRows.StartsWith("rabbithole=") && !nextRows.StartsWith("cdataoffset=") && nextRows.IndexOf("|") > -1) {
+                    pageIndex = AL.Mr(ItW.V(nextRows, 0, nextRows.IndexOf("|")));
+                    nextRows = ItW.V(nextRows, nextRows.IndexOf("|") + 1);
+                }
+                if (nextRows.IndexOf("cdataoffset=") > -1)
+                    deb = AL.tm(ItW.V(nextRows, 12), 0);
+                else {
+                    SetDirectUrl(nextRows);
+                    hasUrl = true;
+                }
+            }
+            // The client-side page counter starts one past the current offset. Each page taken
+            // from it increments it, so tokens run deb+1, deb+2 and so on.
+            nextOffset = deb + 1;
+            INb<ColumnInfo> keyColumns = new INb<ColumnInfo>();
+            if (!dda) {
+                ItP keyNames = new ItP();
+                ItP keyTypes = new ItP();
+                foreach (ColumnInfo column in columns) {
+                    String columnName = VtN.m(column);
+                    if (column.GetIsKey() && !columnName.Equals("EvdeFen.Id")) {
+                        if (keyNames.T() > 0) {
+                            keyNames.lq(",");
+                            keyTypes.lq(",");
+                        }
+                        keyNames.lq(columnName);
+                        keyTypes.lq(VtN.Q(column.GetDataType()));
+                        keyColumns.Add(column);
+                    }
+                }
+                w.yh("useidurl", "false");
+                w.yh("keynames", keyNames.ToString());
+                w.yh("keytypes", keyTypes.ToString());
+            }
+            if (AL.fM(w.nX("directurl"))) {
+                String select = ddq.D();
+                if (limit > 0) {
+                    if (U) {
+                        // When ddv is positive and smaller than the limit, it caps the page. For
+                        // example limit 5000 with ddv 1000 sends top=1000, and dcz marks that more
+                        // pages may follow.
+                        w.yh("top", ("" + (limit > ddv && ddv > 0 ? ddv : limit)));
+                        dcz = true;
+                    }
+                }
+                // The server page size replaces any top value set above when client paging is
+                // active.
+                if (pageSize > -1 && U)
+                    w.yh("top", ("" + pageSize));
+                if (deb > -1 && l)
+                    w.yh("skip", ("" + deb));
+                else {
+                    if (l)
+                        w.yh("skip", (parser.GetSelect().GetOffset() <= -1 ? "" : parser.GetSelect().GetOffset() + ""));
+                }
+                // Key columns are appended to an explicit select list so that each row can still
+                // be identified. The check is a substring match, so a key whose name is contained
+                // in another selected name is not added again.
+                if (!AL.fM(select) && select.IndexOf('*') == -1) {
+                    ItE<ColumnInfo> keys = keyColumns.C();
+                    try {
+                        while (keys.MoveNext()) {
+                            ColumnInfo keyColumn = keys.Current;
+                            String columnName = VtN.m(keyColumn);
+                            if (select.IndexOf(columnName) == -1)
+                                if (!isNavigation || parentFiltered != VtN.x(keyColumn))
+                                    select += "," + columnName;
+                        }
+                    } finally {
+                        if (keys != null)
+                            ((IDisposable)keys).Dispose();
+                    }
+                }
+                // With $apply, select and filter are cleared because the aggregation defines the
+                // shape. The orderby below is still sent.
+                if (!AL.fM(apply)) {
+                    base.q = false;
+                    s = false;
+                }
+                if (useIdUrl) {
+                    w.yh("urltype", "id");
+                    w.yh("url", idUrl);
+                    s = false;
+                    // A key URL returns a single entity, so top and skip are removed and client
+                    // paging is turned off.
+                    if (ddx) {
+                        w.nP("top");
+                        w.nP("skip");
+                        ddx = false;
+                    }
+                }
+                w.yh("select", (base.q ? select : ""));
+                w.yh("filter", (s ? ddq.Q() : ""));
+                w.yh("apply", apply);
+                w.yh("orderby", ((ddu || !AL.fM(apply)) ? ddq.m() : ""));
+                if (countMode.Equals("CountOnly"))
+                    ddx = false;
+                w.yh("count", countMode);
+            }
+            if (!AL.fM(h.nU("QueryOptions")))
+                w.yh("customqueryoptions", w.nX("QueryOptions"));
+            if (!hasUrl && !AL.fM(v)) {
+                w.yh("tablehref", v);
+                w.yh("url", ddr);
+                w.yh("urltype", dds);
+            } else {
+                String tableHref = table.GetExtraInfo("other:TableHref");
+                if (!isNavigation) {
+                    w.yh("kind", table.GetExtraInfo("other:TableKind"));
+                } else {
+                    if (AL.fM(w.nX("apply"))) {
+                        w.yh("kind", AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
+                        if (!parentIsSingle) {
+                            if (!parentFiltered) {
+                                w.yh("expand", ddq.I());
+                                // The related set is pushed as the navigation target when there is
+                                // no URL yet or the URL already uses $expand. The parent href, the
+                                // text before the last '/', becomes the table href.
+                                if (!hasUrl || w.nX("url").Contains("$expand=")) {
+                                    ddy = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
+                                    w.yh("pushonnavigation", ddy);
+                                }
+                            } else
+                                w.yh("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
+                            tableHref = ItW.V(tableHref, 0, tableHref.LastIndexOf('/'));
+                        }
+                    } else if (!AL.fM(tableHref)) {
+                        ddy = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
+                        tableHref = ItW.V(tableHref, 0, tableHref.LastIndexOf("/"));
+                    }
+                }
+                if (AL.fM(tableHref)) {
+                    tableHref = h.nU("tablehref");
+                    if (AL.fM(tableHref))
+                        tableHref = X + AL.ff(parser.GetSelect().GetTableName());
+                }
+                if (!parentFiltered) {
+                    if (w.nX("urltype").Equals("search")) {
+                        w.yh("url", tableHref);
+                        w.yh("urltype", "entityhref");
+                        w.yh("tablename", parser.GetSelect().GetTableName());
+                    }
+                    w.yh("tablehref", tableHref);
+                }
+            }
+            m(table);
+            if (!AL.fM(Q))
+                w.yh("parenttype", Q);
+            S(w);
+            T(w, table);
+            CollectReflectValues(columns, "other:reflectvalue", h, parser.GetSelect().GetCriteria(), j);
+            columnMap = o(columns, isNavigation);
+            w.yh("useidurl", "" + dda);
+            m();
+            h.ci(new Vjz(), w, this);
+            ProcessResult(lastResult, true);
+            // A meta:keeppaging value on the first result makes the provider receive the resolved
+            // next link. Relative links are resolved against X, and "cdataoffset" becomes
+            // "pageSize|cdataoffset=deb+pageSize", for example "1000|cdataoffset=2000" when deb is
+            // 1000.
+            if (keepPaging) {
+                if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                    if (nextPage.StartsWith("rabbithole=")) {
+                        nextPage = ResolveRabbitHole(X, nextPage);
+                    } else if (nextPage.Equals("cdataoffset")) {
+                        nextPage = "" + pageSize + "|cdataoffset=" + (deb + pageSize);
+                    } else {
+                        nextPage = ResolveUrl(X, nextPage);
+                    }
+                }
+                if (pageProvider is LO) {
+                    if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                        FollowRabbitHole();
+                    ((LO)pageProvider).UM("cdataoffset=" + (nextOffset++));
+                } else
+                    ((Fs)pageProvider).UM(nextPage);
+            } else {
+                if (!AL.fM(currentPage) && usesPageProvider) {
+                    if (pageProvider is LO) {
+                        if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                            FollowRabbitHole();
+                        ((LO)pageProvider).UM(currentPage);
+                    } else
+                        ((Fs)pageProvider).UM(currentPage);
+                }
+            }
+        }
+        public virtual void m() {
+        }
+        /// <summary>
+        /// Follows a pending rabbithole link right away. When the followed URL has no $expand and a
+        /// stored rabbitHole remains, a further request runs, and if that request leaves nextPage
+        /// empty the stored link becomes the next page.
+        /// </summary>
+        private void FollowRabbitHole() {
+            if (!AL.fM(nextPage)) {
+                String url = SetDirectUrl(nextPage);
+                nextPage = "";
+                if (!AL.fM(rabbitHole) && !url.Contains("$expand")) {
+                    dcy.ci(new Vjz(), w, this);
+                    if (AL.fM(nextPage))
+                        nextPage = rabbitHole;
+                }
+            }
+        }
+        /// <summary>
+        /// Strips the 11-character "rabbithole=" prefix. In "rabbithole=A|B", A becomes the URL and
+        /// "rabbithole=B" is kept for later. Any URL without $expand drops the navigation push
+        /// settings.
+        /// </summary>
+        private String SetDirectUrl(String url) {
+            if (url.StartsWith("rabbithole=")) {
+                if (url.IndexOf("|") > -1) {
+                    url = ItW.V(url, 11);
+                    rabbitHole = "rabbithole=" + ItW.V(url, url.IndexOf('|') + 1);
+                    url = ItW.V(url, 0, url.IndexOf('|'));
+                } else
+                    url = ItW.V(url, 11);
+            }
+            if (!url.Contains("$expand=")) {
+                w.nP("pushonnavigation");
+                w.nP("parentType");
+                w.nP("navigationType");
+                ddy = "";
+            }
+            w.yh("url", url);
+            w.yh("directurl", url);
+            w.yh("urltype", "direct");
+            return url;
+        }
+        private static void MapColumns(IrX parameters, ColumnInfo[] columns, bool isNavigation) {
+            ItP collections = new ItP();
+            // New mappings are appended after any existing elementmap entries, so the earlier
+            // entries stay in place.
+            int index = parameters.ns("elementmap:path");
+            foreach (ColumnInfo column in columns) {
+                if (isNavigation && column.GetIsKey()) {
+                    if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")) && !AL.fM(column.GetExtraInfo("other:parententityset"))) {
+                        parameters.ch("elementmap:path", column.GetExtraInfo("other:internalcolumnname"), index);
+                        parameters.ch("elementmap:name", column.GetColumnName(), index);
+                        index++;
+                    }
+                } else {
+                    if (AL.tH(column.GetExtraInfo("other:iscollection"), false)) {
+                        String name = column.GetColumnName();
+                        if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")))
+                            name = column.GetExtraInfo("other:internalcolumnname");
+                        collections.lq((collections.T() > 0 ? "," : "") + name);
+                    }
+                }
+                // Column names containing brackets are recorded with their lowercase form, to be
+                // renamed when results are read.
+                if (column.GetColumnName().IndexOf('[') > -1 || column.GetColumnName().IndexOf(']') > -1) {
+                    parameters.yq("renamepath", column.GetColumnName());
+                    parameters.yq("rename", column.GetColumnName().ToLower());
+                }
+            }
+            parameters.yh("collections", collections.ToString());
+        }
+        /// <summary>
+        /// Returns true only when the parent filter could not be resolved directly and base.l built
+        /// a parent URL. dda is cleared for that call and restored only on success, so on failure
+        /// it stays false.
+        /// </summary>
+        private bool ApplyParentFilter(IKd query, IrX parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
+            INq<String, Vzz> filters = new INq<String, Vzz>();
+            String tableHref = table.GetExtraInfo("other:TableHref");
+            String entitySet = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
+            String parentName = null;
+            bool noParentName = AL.fM(table.GetExtraInfo("other:TableParentName"));
+            if (!noParentName)
+                parentName = table.GetExtraInfo("other:TableParentName");
+            else {
+                // Without an explicit parent name, the segment before the last one of the href is
+                // used. For example, "a/Orders/Lines" gives "Orders".
+                parentName = ItW.V(tableHref, 0, tableHref.LastIndexOf('/'));
+                parentName = ItW.V(parentName, parentName.LastIndexOf('/') + 1);
+            }
+            bool resolved = VtN.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
+            if (!resolved) {
+                bool useIdUrl = dda;
+                dda = false;
+                String url = base.l(filters, ms.Y(query, parentName, false), W(), false, query.qa(), "");
+                if (!AL.fM(url)) {
+                    CollectParentKeys(columns, this.j, query.qa());
+                    dda = useIdUrl;
+                    w.yh("url", url);
+                    w.yh("tablehref", url);
+                    w.yh("entityset", entitySet);
+                    w.yh("urltype", "search");
+                    return true;
+                } else
+                    return false;
+            } else
+                return false;
+        }
+        public String c() {
+            String h = "";
+            return h;
+        }
+        private static void SetParentIds(ColumnInfo[] columns, IrX parameters) {
+            foreach (ColumnInfo column in columns) {
+                if (VtN.x(column))
+                    parameters.yh("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
+            }
+        }
+        private static void CollectParentKeys(ColumnInfo[] columns, INq<String, String> values, IrX parameters) {
+            foreach (ColumnInfo column in columns) {
+                if (column.GetIsKey() && VtN.x(column)) {
+                    String value = parameters.nX(column.GetColumnName());
+                    if (!AL.fM(value))
+                        values.tk(column.GetColumnName(), value);
+                }
+            }
+        }
+        private static void CollectReflectValues(ColumnInfo[] columns, String property, IKd query, SqlConditionNode criteria, INq<String, String> values) {
+            foreach (ColumnInfo column in columns) {
+                if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
+                    if (query.nU(column.GetColumnName()) != null)
+                        values.tk(column.GetColumnName(), query.nU(column.GetColumnName()));
+                    else if (criteria != null) {
+                        String value = ms.Tv(criteria, column.GetColumnName());
+                        if (!AL.fM(value))
+                            values.tk(column.GetColumnName(), value);
+                    }
+                }
+            }
+        }
+        protected internal virtual void m(TableInfo h) {
+            if (!AL.fM(ddg)) {
+                CP columns = ms.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
+                for (int index = 0; index < columns.B(); index++) {
+                    ColumnInfo column = columns.N(index);
+                    if (column.GetDataType() == 6 && "Edm.DateTime".Equals(column.GetExtraInfo("other:internaldatatype")))
+                        p.Add(column.GetColumnName().ToLower());
+                }
+            }
+        }
+        /// <summary>
+        /// Results are held back by one. Each call processes the previous result as not last, and
+        /// the final one is processed as last after the request.
+        /// </summary>
+        public virtual void Ut(IrX h) {
+            ProcessResult(lastResult, false);
+            lastResult = h;
+        }
+        /// <summary>
+        /// Only the first page copies odata:count into count, if count is absent, and applies the
+        /// column metadata. A keeppaging marker on the first page stops row handling for that page.
+        /// </summary>
+        private void ProcessResult(IrX result, bool isLast) {
+            if (result == null)
+                return;
+            if (isFirstPage && parser != null && result.ne()) {
+                IOj values = (IOj)result.nc();
+                if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
+                    values.j("count", values.p("odata:count"));
+                ms.TG(result, parser.GetStatement().GetColumns());
+            }
+            pageIndex++;
+            currentPage = nextPage;
+            if (isFirstPage && !AL.fM(result.nX("meta:keeppaging"))) {
+                keepPaging = true;
+                nextPage = result.nX("meta:keeppaging");
+            } else {
+                // A new next link is taken only when none is pending or a rabbithole is queued. A
+                // page link and a queued rabbithole are combined as "rabbithole=link|rest".
+                if ((AL.fM(nextPage) || !AL.fM(rabbitHole)) && result.ne()) {
+                    IOH rows = (IOH)result.nt();
+                    if (ddw)
+                        nextPage = VtN.L(result, w);
+                    else {
+                        if (result.nc().ContainsKey("meta:nextpage")) {
+                            String link = result.nX("meta:nextpage");
+                            if (!AL.fM(rabbitHole) && !AL.fM(link))
+                                nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? ItW.V(link, 11) : link) + "|" + ItW.V(rabbitHole, 11);
+                            else if (!AL.fM(link))
+                                nextPage = link;
+                            else if (!AL.fM(rabbitHole))
+                                nextPage = rabbitHole;
+                        } else {
+                            if (!AL.fM(rabbitHole))
+                                nextPage = rabbitHole;
+                        }
+                    }
+                    if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                        if (nextPage.StartsWith("rabbithole=")) {
+                            nextPage = ResolveRabbitHole(X, nextPage);
+                        } else {
+                            nextPage = ResolveUrl(X, nextPage);
+                        }
+                    }
+                    currentPage = nextPage;
+                }
+                // In client paging the page token is always a local offset, so any server link is
+                // ignored.
+                if (ddx)
+                    currentPage = "cdataoffset=" + (nextOffset++);
+                i(result, isLast, columnMap, ddy, currentPage, pageIndex, !usesPageProvider, limit, this.j, p);
+                isFirstPage = false;
+            }
+        }
+        /// <summary>
+        /// Resolves each pipe-separated part against baseUrl. If only one part remains, the
+        /// rabbithole= prefix is removed again so that a plain URL is returned.
+        /// </summary>
+        private String ResolveRabbitHole(string baseUrl, string link) {
+            String[] parts = AL.OE(link, true, '|');
+            parts[0] = parts[0].Substring(11);
+            ItP result = new ItP();
+            foreach (String part in parts) {
+                result.lq(result.T() > 0 ? "|" : "rabbithole=").lq(ResolveUrl(baseUrl, part));
+            }
+            if (result.D("|") == -1)
+                result.B(0, 11, "");
+            String resolved = result.ToString();
+            return resolved;
+        }
+        private static String ResolveUrl(String baseUrl, String link) {
+            if (!(link.ToLower().StartsWith("http")) && baseUrl != null) {
+                if (link.IndexOf('/') == 0)
+                    link = ItW.V(link, 1);
+                String url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + link;
+                String basePath = null;
+                if (baseUrl.StartsWith("https"))
+                    basePath = ItW.V(baseUrl, 8);
+                else
+                    basePath = ItW.V(baseUrl, 7);
+                if (basePath.IndexOf('/') > -1 && basePath.IndexOf('/') < basePath.Length - 1) {
+                    basePath = ItW.V(basePath, basePath.IndexOf('/') + 1);
+                    if (link.StartsWith(basePath))
+                        url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + ItW.V(link, basePath.Length);
+                }
+                return url;
+            } else {
+                return link;
+            }
+        }
+        protected internal Vjs ddq = null;
+        protected internal String ddr = "";
+        protected internal String dds = "";
+        protected internal String v = "";
+        protected internal String ddt = "";
+        protected internal String Q = "";
+        protected internal bool ddu = true;
+        protected internal bool U = true;
+        protected internal bool l = true;
+        protected internal bool s = true;
+        protected internal int ddv = 0;
+        protected internal bool ddw = false;
+        protected internal bool ddx = false;
+        protected internal INq<String, String> j = new INq<String, String>();
+        protected internal INb<String> p = new INb<String>();
+        protected internal String ddy = "";
+        private IrX lastResult = null;
+        protected internal bool dea = false;
+        protected internal int deb = -1;
+        private int pageIndex;
+        private int limit;
+        private int nextOffset;
+        private bool isFirstPage = true;
+        private bool usesPageProvider = false;
+        private bool keepPaging = false;
+        private String nextPage = "";
+        private String currentPage = "";
+        private String rabbitHole = "";
+        private INq<String, String> columnMap = new INq<String, String>();
+        private SqlParser parser = null;
+    }
+}

@@ -1,0 +1,1004 @@
+using System;
+using System.Xml.XPath;
+using System.Text.RegularExpressions;
+using System.Collections.Generic;
+using System.Data.Common;
+using System.Globalization;
+using System.Security.Cryptography.X509Certificates;
+using System.Net;
+using System.Windows.Forms;
+using System.Transactions;
+using System.Management;
+using System.Collections.ObjectModel;
+using System.Security;
+
+namespace ceo190K {
+            internal class Vzt
+            {
+                protected internal IKd dfv;
+                protected internal INq<string, Vzz> u = new INq<string, Vzz>();
+                protected internal string dfw = "utf-8";
+                protected internal string J = "";
+                protected internal string dfx = "";
+                protected internal string e = "yyyy-MM-dd";
+                protected internal string dfy = "yyyy-MM-dd'T'HH:mm:ss"; //Edm.DateTime date time format
+                protected internal string dfz = "yyyy-MM-dd'T'HH:mm:ss.fffzzz"; //Edm.DateTimeOffset date time format with milliseconds and Offset
+                protected internal string P = null;
+                protected internal double dga = -1;
+                protected internal AI dgb = new AI();
+                protected internal bool dgc = false;
+                private Vzq metadata = null;
+                private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
+                public Vzt() {
+                }
+                public Vzt(IKd options) {
+                    dfv = options;
+                    
+                    //Use Custom Date Format if Specified
+                    if (!AL.fM(dfv.nU("DateTimeFormat"))) {
+                        dfy = dfv.nU("DateTimeFormat");
+                    }
+                    if (!AL.fM(dfv.nU("DateFormat"))) {
+                        e = dfv.nU("DateFormat");
+                    }
+                    if (!AL.fM(dfv.nU("DateTimeOffsetFormat"))) {
+                        dfz = dfv.nU("DateTimeOffsetFormat");
+                    }
+                    if (!AL.fM(dfv.nU("ConvertToTimezone"))) {
+                        P = dfv.nU("ConvertToTimezone");
+                    }
+                    if (!AL.fM(dfv.nU("useidurl"))) {
+                        dgc = AL.tH(dfv.nU("useidurl"), dgc);
+                    }
+                }
+                public void m(string url, string mode, string method) {
+                    SetCharset(dfv.nU("charset"));
+
+                    Ij request = new Ij(dfv.qa());
+
+                    if(AL.fM(method)) {
+                        method = "GET";
+                    }else{
+                        method = method.ToUpper();
+                    }
+
+                    string count = dfv.nU("count");
+
+                    if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
+                        if(!AL.fM(J)) {
+                            url = T(J,mode);
+                        }else{
+                            url = T(url,mode);
+                        }
+                    }else{
+                        url = ValidateUrl(url);
+                    }
+
+                    gEI reader = new gEI(dfv);
+                    if(AL.fM(J) && !AL.fM(dfv.nU("baseurl"))) {
+                        J = dfv.nU("baseurl");
+                    }
+                    if(!J.EndsWith("/")) {
+                        J = J = J + "/";
+                    }
+
+                    if(mode.Equals("id")) {
+                        reader.dgp = true;
+                    }
+                    if("Singleton".Equals(dfv.nU("kind"))) {
+                        reader.Y = true;
+                    }
+                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                        reader.dgq = dfv.nU("collectionformat").ToLower();
+                    }
+                    if(!AL.fM(dfv.nU("pushOnNavigation"))) {
+                        reader.f = dfv.nU("pushOnNavigation");
+                    }
+                    if(AL.fM(count) || !count.ToLower().Equals("countonly")) {
+                        AddAcceptHeader(request);
+                    }
+
+                    AddVersionHeaders(request);
+
+                    url = AL.Oy(url,"&apos;","'");
+
+                    string postData = dfv.nU("postdata");
+                    if(AL.fM(postData)) {
+                        postData = "";
+                    }
+
+                    Vzj response = null;
+                    if(method.Equals("POST")) {
+                        response = SendRequest(url,"",request,reader,method,false,mode);
+                    }else if(method.Equals("GET")) {
+                        response = SendRequest(url,"",request,reader,"GET",false,mode);
+                    }else if(method.Equals("PUT")) {
+                        response = SendRequest(url,postData,request,reader,"PUT",false,mode);
+                    }else{
+                        request.A("x-http-method",method);
+                        response = SendRequest(url,"",request,reader,"POST",false,mode);
+                    }
+                    byte[] body = response.g;
+
+                    if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                        int offset = 0;
+                        if(response.g.Length >= 3) {
+                            if(body [ 0 ] == utf8Bom [ 0 ] && body [ 1 ] == utf8Bom [ 1 ] && body [ 2 ] == utf8Bom [ 2 ] ) {
+                                offset = 3;
+                            }
+                        } 
+                        dfv.qX().nv(true);
+                        dfv.qX().yh("count", AL.Oq(body,offset,body.Length - offset));
+                        dfv.qP();
+                    }
+                }
+                public virtual Vzq gX() {
+                    Vzq result = metadata;
+                    return result;
+                }
+                public virtual void x() {
+                    metadata = null;
+                }
+                public void L(bool option) {
+                    dfx = "XML";
+                    SetCharset(dfv.nU("charset"));
+
+                    gEb parser = new gEb(dfv);
+                    parser.yf(dga.ToString());
+                    parser.yG(dfx);
+                    parser.Y(option);
+
+                    if(!AL.fM(dfv.nU("_metadatafile"))) {
+                        parser.ac(dfv.nU("_metadatafile"));
+                        parser.gM();
+                    }else{
+                        string url = "";
+                        if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                            url = T(dfv.nU("_odataserviceurl"),"metadata");
+                        }else if(!AL.fM(J)) {
+                            url = T(J,"metadata");
+                        }else{
+                            url = T(dfv.nU("url"),"metadata");
+                        }
+
+                        Ij request = new Ij(dfv.qa());
+                        AddVersionHeaders(request);
+
+                        if(request.Cy().Contains("accept")) {
+                            request.Cy().Remove("accept");
+                        }
+
+                        SendRequest(url,"",request,parser,"GET",false,"");
+                        metadata = parser.gX();
+                        parser.x();
+                        parser.gM();
+                    }
+                }
+                public void N() {
+                    this.ReadServiceDocument(true);
+                }
+                private void ReadServiceDocument(bool option) {
+                    SetCharset(dfv.nU("charset"));
+
+                    Ij request = new Ij(dfv.qa());
+
+                    string serviceUrl = "";
+                    if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                        serviceUrl = dfv.nU("_odataserviceurl");
+                    }else if(!AL.fM(J)) {
+                        serviceUrl = ValidateUrl(J);
+                    }else{
+                        serviceUrl = ValidateUrl(dfv.nU("url"));
+                    }
+
+                    if(AL.fM(J)) {
+                        J = serviceUrl;
+                    }
+
+                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                        request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
+                    }else if(dfx.Equals("JSON")) {
+                        request.Cy().j("accept","application/json");
+                    }
+
+                    AddVersionHeaders(request);
+
+                    bool allowResourceUrl = AL.tH(dfv.nU("allowresourceurl"), false);
+
+                    gEu parser = new gEu(dfv);
+                    parser.G(option);
+                    parser.J = serviceUrl;
+
+                    if(!parser.J.EndsWith("/")) {
+                        parser.J = parser.J + "/";
+                    }
+
+                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                        serviceUrl = serviceUrl + "?" + dfv.nU("customurlparams");
+                    }
+                    SendRequest(serviceUrl,"",request,parser,"GET",false,"");
+
+                    bool isResource = false;
+                    if(allowResourceUrl) {
+                        isResource = parser.u();
+                        if(isResource) {
+                            parser.Y(parser.I(),parser.dfx);
+                            parser.gM();
+                            serviceUrl = ItW.V(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
+                            try{
+                                parser.J = serviceUrl;
+                                if(!parser.J.EndsWith("/")) {
+                                    parser.J = parser.J + "/";
+                                }
+                                parser.T();
+                                SendRequest(serviceUrl,"",request,parser,"GET",false,"");
+                                dfv.Ul("_odataserviceurl",serviceUrl);
+                            }catch(System.Exception) {}
+                        }
+                    }
+                    parser.gM();
+                    if(parser.o().Length > 0) {
+                        dfv.Ul("_odatatablefeeddata",parser.o());
+                        dfv.qP();
+                    }
+                }
+                public void D(string method) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+                    if(dfx.Equals("")) {
+                        dfx = "XML";
+                    }
+                    if(AL.fM(method)) {
+                        method = "POST";
+                    }else{
+                        method = method.ToUpper();
+                    }
+                    string url = "";
+                    if(!AL.fM(J)) {
+                        url = T(J,"insert");
+                    }else{
+                        url = T(dfv.nU("url"),"insert");
+                    }
+                    this.AddRequestDigest(request,url);
+
+                    this.A();
+
+                    string postData = dfv.nU("postdata");
+                    if(postData == null) {
+                        postData = "";
+                    }
+
+                    AddAcceptHeader(request);
+                    AddVersionHeaders(request);
+
+                    string link = GetLink(dfv);
+                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                        request.xi("application/atom+xml");
+                    }else{
+                        request.xi("application/json");
+                    }
+
+                    if(AL.fM(postData)) {
+                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
+                        }else{
+                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                        }
+                    }
+
+                    gEI reader = new gEI(dfv);
+                    reader.dgp = true;
+                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                        reader.dgq = dfv.nU("collectionformat").ToLower();
+                    }
+                    
+                    Vzj response = null;
+                    if(method.Equals("POST")) {
+                        response = SendRequest(url,postData,request,reader,"POST",false,"");
+                    }else if(method.Equals("PUT")) {
+                        response = SendRequest(url,postData,request,reader,"PUT",false,"");
+                    }else{
+                        request.A("x-http-method",method);
+                        response = SendRequest(url,postData,request,reader,"POST",false,"");
+                    }
+                    IN http = response.L;
+                    if(http.F().ContainsKey("etag")) {
+                        dfv.Ul("entry:entry_etag",(string)http.F().p("etag"));
+                    }
+
+                    if(http.W() == 204) {
+                        if(http.F().ContainsKey("odata-entityid")) {
+                            dfv.Ul("id",(string)http.F().p("odata-entityid"));
+                        }
+                        dfv.qP();
+                    }
+                }
+                public void Q(string method) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+
+                    if(dfx.Equals("")) {
+                        dfx = "XML";
+                    }
+
+                    if(AL.fM(method)) {
+                        if(dga >= 3) {
+                            method = "PATCH";
+                        }else{
+                            method = "MERGE";
+                        }
+                    }else{
+                        method = method.ToUpper();
+                    }
+
+                    string url = "";
+                    if(!AL.fM(dfv.nU("id"))) {
+                        url = ValidateUrl(dfv.nU("id"));
+                    }else{
+                        throw new Ab("You must specify the id in order to perform an update operation.");
+                    }
+
+                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                        url = url + "?" + dfv.nU("customurlparams");
+                    }
+                    this.AddRequestDigest(request,url);
+
+                    AddAcceptHeader(request);
+                    AddVersionHeaders(request);
+
+                    if(dfx.Equals("JSON")) {
+                        request.xi("application/json");
+                    }else{
+                        request.xi("application/xml");
+                    }
+
+                    bool useEtags = true;
+                    if(!AL.fM(dfv.nU("useetags"))) {
+                        useEtags = bEK.E(dfv.nU("useetags"));
+                    }
+                    if(useEtags) {
+                        if(!AL.fM(dfv.nU("etag"))) {
+                            request.A("If-Match",dfv.nU("etag"));
+                        }else{
+                            request.A("If-Match","*");
+                        }
+                    }
+
+                    this.A();
+
+                    string postData = dfv.nU("postdata");
+                    if(postData == null) {
+                        postData = "";
+                    }
+
+                    string link = GetLink(dfv);
+
+                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                        request.xi("application/atom+xml");
+                    }else{
+                        request.xi("application/json");
+                    }
+                    if(AL.fM(postData)) {
+                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                            postData = gEd.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
+                        }else{
+                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                        }
+                    }
+
+                    if(method.Equals("POST") || method.Equals("PATCH") || method.Equals("PUT")) {
+                        SendRequest(url,postData,request,null,method,false,"id");
+                    }else{
+                        request.A("x-http-method",method);
+                        SendRequest(url,postData,request,null,"POST",false,"id");
+                    }
+                    dfv.Ul("success","true");
+                    dfv.Ul("id",dfv.nU("id"));
+                    dfv.qP();
+                }
+                public void W(string method) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+
+                    string url = "";
+                    if(AL.fM(method)) {
+                        method = "DELETE";
+                    }else{
+                        method = method.ToUpper();
+                    }
+                    if(!AL.fM(dfv.nU("id"))) {
+                        url = ValidateUrl(dfv.nU("id"));
+                    }else{
+                        throw new Ab("You must specify the id in order to perform a delete operation.");
+                    }
+
+                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                        url = url + "?" + dfv.nU("customurlparams");
+                    }
+
+                    this.AddRequestDigest(request,url);
+
+                    AddVersionHeaders(request);
+
+                    bool useEtags = true;
+                    if(!AL.fM(dfv.nU("useetags"))) {
+                        useEtags = bEK.E(dfv.nU("useetags"));
+                    }
+                    if(useEtags) {
+                        if(!AL.fM(dfv.nU("etag"))) {
+                            request.A("If-Match",dfv.nU("etag"));
+                        }else{
+                            request.A("If-Match","*");
+                        }
+                    }
+
+                    if(method.Equals("POST")) {
+                        SendRequest(url,"",request,null,"POST",false,"id");
+                    }else if(method.Equals("DELETE")) {
+                        SendRequest(url,"",request,null,"DELETE",false,"id");
+                    }else{
+                        request.A("x-http-method",method);
+                        SendRequest(url,"",request,null,"POST",false,"id");
+                    }
+                }
+                public void S() {
+                    Ij request = new Ij(dfv.qa());
+
+                    string url = "";
+                    if(!AL.fM(J)) {
+                        url = J + (J.EndsWith("/") ? "" : "/") + "$batch";
+                    }else{
+                        url = dfv.nU("url") + (dfv.nU("url").EndsWith("/") ? "" : "/") + "$batch";
+                    }
+
+                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                        url = url + "?" + dfv.nU("customurlparams");
+                    }
+
+                    bool continueOnError = false;
+                    if(!AL.fM(dfv.nU("continueonerror"))) {
+                        continueOnError = AL.tH(dfv.nU("continueonerror"),false);
+                    }
+
+                    AddVersionHeaders(request);
+
+                    if(dga >= 4 && continueOnError) {
+                        request.A("Prefer","odata.continue-on-error=\"true\"");
+                    }
+
+                    string postData = dfv.nU("postdata");
+
+                    string batchId = dfv.nU("batchid");
+                    request.xi("multipart/mixed; boundary=batch_" + batchId);
+
+                    Vzj response = SendRequest(url,postData,request,null,"POST",true,"");
+                    string body = response.F;
+                    bEI parts = new bEI();
+                    parts.m(body);
+                    parts.T();
+
+                    string format = "";
+                    IOH contents = new IOH();
+
+                    for(int index = 0; index < parts.p(); index++) {
+                        string part = AL.QX(parts.T(index));
+                        string[] lines = AL.mA(part,"\r\n");
+                        for(int line = 0; line < lines.Length; line++) {
+                            if (format.Equals("") &&  lines[line].ToLower().StartsWith("content-type:")) {
+                                if(lines[line].IndexOf("atom") > 0 || lines[line].IndexOf("xml") > 0){
+                                    format = "XML";
+                                }
+                                if(lines[line].IndexOf("json") > 0){
+                                    format = "JSON";
+                                }
+                            }
+                        }
+                        if(part.IndexOf("\r\n\r\n") > -1) {
+                            contents.Add(ItW.V(part,part.IndexOf("\r\n\r\n") + 2));
+                        }
+                    }
+
+                    for(int index = 0; index < contents.u(); index++) {
+                        gEI reader = new gEI(dfv);
+                        reader.yG(format);
+                        string content = (string)contents.m(index);
+                        string error = gL.l(content,format,"","", AL.Qb(gEE.r), AL.Qb(gEE.g), null);
+
+                        if(!AL.fM(error) && continueOnError) {
+                            dfv.Ul("error_message",error);
+                            dfv.qP();
+                        } else if (!AL.fM(error)) {
+                            throw new Ab(error);
+                        } else if (AL.fM(content) || content.Equals("\r\n")) {
+                            dfv.Ul("success", "true");
+                            dfv.qP();
+                        } else {
+                            reader.Y = true;
+                            reader.ac(content);
+                            reader.gg();
+                        }
+                    }
+                }
+                public void f(string url) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+
+                    string method = dfv.nU("");
+                    gEI reader = new gEI(dfv);
+
+                    AddVersionHeaders(request);
+
+                    url = AL.Oy(url,"&apos;","'");
+
+                    string postData = dfv.nU("postdata");
+                    if(AL.fM(postData)) {
+                        postData = "";
+                    }
+
+                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                        request.xi("application/atom+xml");
+                    }else{
+                        request.xi("application/json");
+                    }
+                    SendRequest(url,postData,request,reader,method,false,"");
+                }
+                public void B(string url, string navigation) {
+                    Ij request = new Ij(dfv.qa());
+                    if(!url.EndsWith("/")) {
+                        url = url + "/";
+                    }
+                    string linksUrl = url + "$links/" + navigation;
+                    if(dga >= 4) {
+                        linksUrl = url + navigation + "/$ref/";
+                    }
+                    Vzj response = SendRequest(linksUrl,"",request,null,"GET",true,"");
+
+                    string contentType = response.L.M();
+
+                    INb<string> repeatPaths = new INb<string>();
+                    IOj columns = new IOj();
+
+                    if(contentType.Contains("json")) {
+                        VK jsonReader = new VK(dfv);
+                        repeatPaths.Add("/json");
+                        repeatPaths.Add("/json/value");
+                        columns.j("/json/url","uri");
+                        columns.j("/json/value/url","uri");
+                        columns.j("/json/[@odata.id]","uri");
+                        columns.j("/json/value/[@odata.id]","uri");
+
+                        jsonReader.V(false);
+                        jsonReader.ch(columns);
+                        jsonReader.L(contentType);
+                        jsonReader.G(repeatPaths);
+                        jsonReader.N(response.F);
+                        jsonReader.x();
+                    }else if(contentType.Contains("xml")) {
+                        gC xmlReader = new gC(dfv);
+                        repeatPaths.Add("/uri");
+                        repeatPaths.Add("/links/uri");
+                        repeatPaths.Add("/feed/ref");
+                        repeatPaths.Add("/ref");
+
+                        columns.j("/links/uri","uri");
+                        columns.j("/uri","uri");
+                        columns.j("/ref@id","uri");
+                        columns.j("/feed/ref@id","uri");
+
+                        xmlReader.C(false);
+                        xmlReader.cg(columns);
+                        xmlReader.V(contentType);
+                        xmlReader.cM(repeatPaths);
+                        xmlReader.I(response.F);
+                        xmlReader.ev();
+                    }
+                }
+                public void f(string url, string target, string navigation) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+
+                    request.xi("application/xml");
+                    string linksUrl = url + "$links/" + navigation;
+                    if(dga >= 4) {
+                        linksUrl = url + navigation + "/$ref/";
+                    }
+
+                    string method = "POST";
+                    if(!AL.fM(dfv.nU("method"))) {
+                        method = dfv.nU("method");
+                    }
+
+                    dfx = dfv.nU("format").ToLower();
+                    string body = "";
+                    if(dfx.Contains("json")) {
+                        request.xi("application/json");
+                        if(dga < 4) {
+                            body = "{ \"url\": \"" + target + "\" }";
+                        }else{
+                            body = "{ \"@odata.id\": \"" + target + "\" }";
+                        }
+                    }else if(dfx.Contains("xml")) {
+                        request.xi("application/xml");
+                        if(dga < 4) {
+                            body = "<uri xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">" + target + "</uri>";
+                        }else{
+                            body = "<ref xmlns=\"http://docs.oasis-open.org/odata/ns/metadata\" id=\"" + target + "\"/>";
+                        }
+                    }
+                    SendRequest(linksUrl,body,request,null,method,false,"");
+                }
+                public void m(string url, string target) {
+                    SetCharset(dfv.nU("charset"));
+                    Ij request = new Ij(dfv.qa());
+
+                    if(!url.EndsWith("/")) {
+                        url = url + "/";
+                    }
+                    string linksUrl = url + "$links/" + target;
+                    if(dga >= 4) {
+                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.fM(target)?"":"?$id=" + target);
+                    }
+                    request.lM(linksUrl);
+                    SendRequest(linksUrl,"",request,null,"DELETE",false,"");
+                }
+                private string ValidateUrl(string url) {
+                    if(url.ToLower().IndexOf("https://") == -1 && url.ToLower().IndexOf("http://") == -1) {
+                        throw new Ab("The url must be a valid http or https url.");
+                    }
+                    return url;
+                }
+                public string T(string url, string mode) {
+                    url = ValidateUrl(url);
+                    string result = "";
+
+                    if(!url.EndsWith("/") && !mode.Equals("id") && !mode.Equals("entityhref")) {
+                        url = url + "/";
+                    }
+
+                    if(mode.Equals("metadata")) {
+                        result = url + "$metadata";
+                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                            result = result + "?" + dfv.nU("customurlparams");
+                        }
+                    }else if(mode.Equals("insert")) {
+                        result = url + AL.ff(dfv.nU("entityset"));
+                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                            result = result + "?" + dfv.nU("customurlparams");
+                        }
+                    }else if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
+                        if(!AL.fM(dfv.nU("directurl"))) {
+                            return ValidateUrl(dfv.nU("directurl"));
+                        }
+                        string query = "";
+                        string expand = "";
+
+                        if(!AL.fM(dfv.nU("expand"))) {
+                            expand = dfv.nU("expand");
+                            if(expand.StartsWith("Inline")) {
+                                expand = ItW.V(expand,6,expand.Length);
+                                expand = AL.Oy(expand,",Inline","");
+                            }
+                        }
+
+                        string count = dfv.nU("count");
+
+                        if(mode.Equals("id")) {
+                            query = url + "?";
+                        }else{
+                            if(mode.Equals("entityhref")) {
+                                query = url;
+                            }else{
+                                if(AL.fM(dfv.nU("entityset"))) {
+                                    throw new Ab("Either specify a directurl, or enter the entityset and url to the Odata services file.");
+                                }
+                                query = url + AL.ff(dfv.nU("entityset"));
+                            }
+                            if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                                query = query + "/$count?";
+                            }else{
+                                query = query + "?";
+                            }
+                            if(!AL.fM(count) && count.ToLower().Equals("inlinecount")) {
+                                if(dga >= 4) {
+                                    query = query + "$count=true&";
+                                }else{
+                                    query = query + "$inlinecount=allpages&";
+                                }
+                            }
+                            if(!AL.fM(dfv.nU("apply"))) {
+                                query = query + "$apply=" + dfv.nU("apply") + "&";
+                            }
+                            if(!AL.fM(dfv.nU("select"))) {
+                                if(dfv.nU("select").Length < AL.tm(dfv.nU("maxselectlength"),1000)) {
+                                    query = query + "$select=" + AL.ff(AL.Oy(dfv.nU("select")," ","")) + "&";
+                                }
+                            }
+                            if(!AL.fM(dfv.nU("filter"))) {
+                                query = query + "$filter=" + AL.ff(dfv.nU("filter")) + "&";
+                            }
+
+                            if(!AL.fM(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$orderby=" + AL.ff(dfv.nU("orderby")) + "&";
+                            }
+
+                            if(!AL.fM(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$skip=" + AL.ff(AL.Oy(dfv.nU("skip")," ","")) + "&";
+                            }
+
+                            if(!AL.fM(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$top=" + AL.ff(AL.Oy(dfv.nU("top")," ","")) + "&";
+                            }
+                        }
+
+                        if(!AL.fM(expand) && !count.ToLower().Equals("countonly")) {
+                            query = query + "$expand=" + AL.ff(expand) + "&";
+                        }
+
+                        if(!AL.fM(dfv.nU("customqueryoptions"))) {
+                            string options = dfv.nU("customqueryoptions");
+                            if(options.StartsWith("&")) {
+                                options = ItW.V(options,1,options.Length - 1);
+                            }
+                            query = query + options;
+                        }
+
+                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                            query = query + dfv.nU("customurlparams");
+                        }
+
+                        if(!AL.fM(dfv.nU("skiptoken"))) {
+                            query = query + dfv.nU("skiptoken");
+                        }
+
+                        if(query.EndsWith("&")) {
+                            query = ItW.V(query,0,query.Length - 1);
+                        }
+
+                        result = query;
+                    }
+
+                    return result;
+                }
+                private void AddRequestDigest(Ij request, string url) {
+                    if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
+                        url = ItW.V(url,0,url.IndexOf("/_api/") + 6);
+                        string originalUrl = request.sz();
+                        request.lM(url + "contextinfo");
+                        IN contextRequest = new IN(request);
+                        request.lM(originalUrl);
+                        string contextInfo = new Ir().m(contextRequest);
+                        bEb xml = new bEb();
+                        xml.JG(contextInfo);
+                        if(xml.JQ("/GetContextWebInformation/FormDigestValue")) {
+                            xml.D("/GetContextWebInformation/FormDigestValue");
+                            request.A("X-RequestDigest",xml.j());
+                        }
+                    }
+                }
+                private Vzj SendRequest(string url, string body, Ij request, Vzr reader, string method, bool readText, string mode) {
+
+                    Vzj result = new Vzj();
+                    IN http = null;
+                    VzF handler = null;
+                    try {
+                        if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
+                            IrX settings = dfv.qJ();
+                            AL.OW(dfv.qa(),settings,false);
+                            gEF.I(settings);
+                            gEO oauth = gEO.jk(settings);
+                            oauth.jN(dfv);
+                            request.A("Authorization",gEF.V(oauth,"POST",url));
+                            if (method.Equals("GET")) {
+                                bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
+                                string authorization = gEF.V(oauth,"GET",url);
+                                if (lowerCase && authorization.StartsWith("Bearer")) {
+                                    authorization = "b" + ItW.V(authorization,1);
+                                }
+                                request.A("Authorization",authorization);
+                            }
+                        }
+                        request.lM(url);
+                        result.L = http = new IN(request);
+                        http.r(body);
+
+                        if(reader != null) {
+                            if(AL.tH(dfv.nU("addHeadersToOutput"),false)) {
+                                reader.aO(true);
+                                reader.ae(http);
+                                reader.gz(url);
+                            }
+                            handler = new VzF(reader,http,dfv.nU("requireheader"));
+                            handler.x(dfw);
+                        }
+
+                        string count = dfv.nU("count");
+                        if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                            Ir client = new Ir();
+                            result.g = client.T(http,method);
+                        }else if(readText) {
+                            Ir client = new Ir();
+                            result.F = client.B(http,method,dfv.nU("charset"));
+                        }else{
+                            http.j(method);
+                        }
+                    }catch(bA ex) {
+                        if(http.W() == 404 && "id".Equals(mode)) { 
+                            throw new LK(AL.QK(ex));
+                        }
+                        for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
+                            string message = dfv.Un("keynotfoundmessage",index);
+                            if(!AL.fM(message) && AL.j(AL.QK(ex),message,true)) {
+                                throw new LK(AL.QK(ex));
+                            }
+                        }
+                        throw ex;
+                    }catch(System.Exception ex) {
+                        string error = AL.QK(ex);
+                        if(!error.Equals("Interrupted.")) {
+                            throw new Ab(error);
+                        }
+                    }finally {
+                        if(http != null) {
+                            http.r();
+                        }
+                    }
+
+                    if(handler != null && handler.v != null) {
+                      throw handler.v;
+                    }
+
+                    return result;
+                }
+                private void SetCharset(string charset) {
+                    if(!AL.fM(charset)) {
+                        dfw = charset;
+                    }
+                }
+                private string GetLink(IKd options) {
+                    string link;
+                    if(!AL.fM(options.nU("link"))) {
+                        link = options.nU("link");
+                    }else{
+                        link = "";
+                    }
+                    return link;
+                }
+                protected internal void A() {
+                    int nameCount = dfv.ni("propertyname");
+                    int valueCount = dfv.ni("propertyvalue");
+                    int typeCount = dfv.ni("propertytype");
+                    if(!(nameCount != valueCount || valueCount != typeCount)) {
+                        for(int index = 0; index < nameCount; index++) {
+                            Vzz property = new Vzz();
+                            string name = dfv.Un("propertyname",index);
+                            string type = dfv.Un("propertytype",index);
+                            property.k = dfv.Un("propertyvalue",index);
+                            
+                            if(type.IndexOf("#Collection(") == 0) {
+                                property.f = name;
+                                property.h = type;
+                                u.tk(property.f,property);
+                            }else if (type.IndexOf("Edm.") != 0 && name.IndexOf('.') > 0) {
+                                string[] typeParts = AL.OE(type,true,'|');
+                                string[] nameParts = AL.OE(name,true,'.');
+                                int depth = typeParts.Length < nameParts.Length ? typeParts.Length : nameParts.Length;
+                                Vzz parent = null;
+                                for(int level = 0; level < depth - 1; level++) {
+                                    string part = nameParts [ level ];
+                                    if(parent == null && u.ContainsKey(part)) {
+                                        parent = u.E(part);
+                                    }else if(parent == null) {
+                                        parent = new Vzz();
+                                        parent.f = part;
+                                        parent.h = typeParts [ level ];
+                                        parent.T = new INq<string,Vzz>();
+                                        u.tk(parent.f,parent);
+                                    }else{
+                                        if(parent.T.ContainsKey(part)) {
+                                            parent = parent.T.E(part);
+                                        }else{
+                                            Vzz child = new Vzz();
+                                            child.f = part;
+                                            child.h = typeParts [ level ];
+                                            child.T = new INq<string,Vzz>();
+                                            parent.T.tk(child.f,child);
+                                            parent = child;
+                                        }
+                                    }
+                                }
+                                if(parent != null) {
+                                    string lastType = typeParts [ depth - 1 ];
+                                    property.f = nameParts [ depth - 1 ];
+                                    if(lastType.IndexOf("Edm.") > -1) {
+                                        property.h = ItW.V(lastType,lastType.IndexOf("Edm."));
+                                    }else{
+                                        property.h = lastType;
+                                    }
+                                    parent.T.tk(property.f,property);
+                                }
+                            }else if(type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
+                                if(dfx.Equals("JSON")) {
+                                    property.k = dfv.Un("propertyvalue",index);
+                                }
+                                property.f = name;
+                                property.h = ItW.V(type,0,type.IndexOf(".Edm."));
+                                property.S = true;
+                                u.tk(property.f,property);
+                            }else{
+                                property.f = dfv.Un("propertyname",index);
+                                property.h = dfv.Un("propertytype",index);
+                                u.tk(property.f,property);
+                            }
+                        }
+                    }else{
+                        string[] messageParts = new string[4];
+                        messageParts[0]="The number of property names, values, and types are not equal. ";
+                        messageParts[1]=nameCount.ToString();
+                        messageParts[2]=valueCount.ToString();
+                        messageParts[3]=typeCount.ToString();
+                        
+                        throw new Ab(messageParts[0]+messageParts[1]+messageParts[2]+messageParts[3]);
+                    }
+                }
+                private void AddAcceptHeader(Ij request) {
+                    if(AL.tH(dfv.nU("appendAcceptHeader"),true)) {
+                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                            request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
+                        }else if(dfx.Equals("JSON") && dga >= 4) {
+                            request.A("accept","application/json" + (dgc ? ";odata.metadata=full" : ""));
+                        } else if(dfx.Equals("JSON")) {
+                            request.A("accept","application/json" + (dgc ? ";odata=verbose" : ""));
+                        }
+                    }
+                }
+                private void AddVersionHeaders(Ij request) {
+                    if(dga >= 4) {
+                        request.A("OData-MaxVersion","4.0");
+                    }else if(dga >= 2 && dga < 4) {
+                        request.A("MaxDataServiceVersion",yW(dga));
+                        request.A("MinDataServiceVersion",yW(dga));
+                    }
+                }
+                public string yW(double version) {
+                    string result = "4.0";
+                    if(version >= 4) {
+                        result = "4.0";
+                    }else if(dga >= 3 && dga < 4) {
+                        result = "3.0";
+                    }else if(dga >= 2 && dga < 3) {
+                        result = "2.0";
+                    }else if(dga >= 1) {
+                        result = "1.0";
+                    }else{
+                        result = "auto";
+                    }
+
+                    return result;
+                }
+                public void yf(string version) {
+                    if(!AL.fM(version)) {
+                        if(version.IndexOf(';') > 0) {
+                            version = ItW.V(version,0,version.IndexOf(';'));
+                        }
+                        if(ItW.I(version,"auto")) {
+                            dga = -1d;
+                        }else{
+                            dga = AL.P(version,3,CultureInfo.GetCultureInfo("en-US"));
+                        }
+                        D(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
+                    }
+                }
+                public void yG(string format) {
+                    if(format.ToUpper().Equals("JSON") || format.ToUpper().Equals("XML")) {
+                        dfx = format;
+                    }else if(format.Equals("ATOM")) {
+                        dfx = "XML";
+                    }
+                }
+                protected internal void D(int level, string message) {
+                    if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.tm(dfv.nU("verbosity"),1) >= level) {
+                        bI.I(dfv.nU("logfile")).u(AL.tm(dfv.nU("verbosity"),1),message);
+                    }
+                }
+            }
+}

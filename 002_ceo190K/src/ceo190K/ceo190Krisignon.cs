@@ -1,0 +1,392 @@
+using ceo190K;
+using System;
+using System.Collections;
+
+namespace ceo190K {
+  internal class Vzu : Vzs, IW {
+    public void R(IKd context) {
+      string url = context.nU("url");
+      if (url != null) {
+        if (!url.EndsWith("/")) {
+          url += "/";
+        }
+      }
+
+      url += "Login";
+
+      // The login body is a JSON object built by formatting the three context values. The outer
+      // braces are added here, not in the format string.
+      n(context, "{" + AL.mb("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { context.nU("companydb"), context.nU("user"), context.nU("password") }) + "}", "POST", url, null, false, true);
+
+      // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
+      // no leading separator. The logout and other calls in the same context read them back from
+      // "cookies".
+      ItP cookies = new ItP();
+      IOj cookieStore = T.k();
+
+      for (IOF keys = cookieStore.N(); keys.nM(); ) {
+        String key = (String) keys.nd();
+        cookies.lq(((cookies.T() > 0) ? "\r\n" : "")).lq(key + "=" + cookieStore.p(key));
+      }
+      context.Ul("cookies", cookies.ToString());
+
+      context.qP();
+    }
+
+    public String c()
+    {
+      String result = "";
+
+      return result;
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class VzW : Vzs, IW {
+    public void R(IKd context) {
+      string url = context.nU("url");
+      if (url != null) {
+        if (!url.EndsWith("/")) {
+          url += "/";
+        }
+      }
+      // Logout posts an empty body. It uses the same base URL normalisation as login.
+      url += "Logout";
+
+      n(context, "", "POST", url, null, false, false);
+    }
+
+    public String c()
+    {
+      String result = "";
+
+      return result;
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class Vzd : IP {
+    private INq<string, string> valueMap = null;
+
+    protected internal Vzd() {
+      valueMap = new INq<string, string>();
+    }
+
+    public string v(string name, string value) {
+      string result = value;
+
+      // Only the property named AV.asi is remapped. For any other property, or when the map has no
+      // value, the input value is returned unchanged.
+      if (name.Equals(AV.asi)) {
+        string mapped = valueMap.E(value);
+        if(!AL.fM(mapped)) {
+          result = mapped;
+        }
+      }
+      
+      return result;
+    }
+
+    public static bA W(string key, string text, params Object[] args) {
+      bA error = AV.B(Q, key, text, args);
+
+      return error;
+    }
+
+    public static Vzd Q = new Vzd();
+  }
+}
+namespace ceo190K {
+  internal class VzN {
+    public INq<String, String> x = new INq<String, String>();
+    public IOY<String> K = null;
+  }
+}
+
+namespace ceo190K {
+  internal class Vzm {
+    public String n = "";
+    public IOY<VzP> a= new IOY<VzP>(2);
+    public gEP Q = null;
+
+    public Vzm() {
+      Q = new gEP(this);
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class VzP {
+    public String E = "";
+    public String b = "";
+    public String y = "";
+  }
+}
+
+namespace ceo190K {
+  internal class VzC {
+    public String k = "";
+    public String i = "";
+    public String b = "";
+    public IOY<gEm> R = new IOY<gEm>();
+  }
+}
+
+namespace ceo190K {
+  internal class VzX {
+    public bool T = false;
+    public String M = "";
+    public String G = "";
+    public String k = "";
+    public IOY<VzN> l = null;
+    public IOY<String> h = new IOY<String>();
+    public IOY<gEm> K = new IOY<gEm>();
+    public INq<String, gEm> E = new INq<String, gEm>();
+    public INq<string, string> dfs = new INq<string, string>();
+    public IOY<VzO> U = new IOY<VzO>();
+  }
+}
+
+namespace ceo190K {
+  internal class VzH : IComparer {
+    public string H = "";
+    public VzX b = null;
+    public string K = "";
+    public bool Q = false;
+    public INq<string, string> d = new INq<string, string>();
+
+    public int Compare(Object first, Object second) {
+      // Sorts case-insensitively by K using ordinal rules, independent of culture. The comparers
+      // in VzL and VzO work the same way on their own keys.
+      int result = String.Compare(((VzH) first).K, ((VzH) second).K, StringComparison.OrdinalIgnoreCase);
+
+      return result;
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class VzY : VzC {
+    public String R = "Edm.Int32";
+    public bool B = false;
+  }
+}
+
+namespace ceo190K {
+  internal class VzL : IComparer {
+    public String N = "";
+    public String Y = "";
+    public String b = "";
+    public String p = "";
+    public String F = "";
+    public bool s = false;
+    public bool l = false;
+    public bool O = false;
+    public bool W = false;
+    public bool Q = false;
+    public IOY<VzK> K = new IOY<VzK>();
+
+    public int Compare(Object first, Object second) {
+      int result = String.Compare(((VzL) first).N, ((VzL) second).N, StringComparison.OrdinalIgnoreCase);
+
+      return result;
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class VzK {
+    public String e = "";
+    public String r = "";
+    public String K = "";
+    public bool dft = false;
+    public int y = -1;
+    public int T = -1;
+    public int B = -1;
+    public int dfu = -1;
+  }
+}
+
+namespace ceo190K {
+  internal class VzF : IE, j, bL {
+    Vzr reader = null;
+    IN parser = null;
+    string charset = "utf-8";
+    string requiredHeader = null;
+    string requiredValue = null;
+    bool headerMatched = true;
+    public bA v = null;
+    AC decoder = null;
+
+    /// <summary>
+    /// The header spec f is read as "Name: value", split at the first ':' with the value trimmed.
+    /// If f is empty, no header is required and headerMatched stays true.
+    /// </summary>
+    internal VzF(Vzr a, IN e, string f) : base() {
+      reader = a;
+      parser = e;
+      parser.S(this);
+      if (!AL.fM(f)) {
+        requiredHeader = ItW.V(f, 0, f.IndexOf(':'));
+        requiredValue = ItW.V(f, f.IndexOf(':') + 1).Trim();
+        headerMatched = false;
+      }
+    }
+
+    public void x(string encoding) {
+      charset = encoding;
+    }
+
+    public void l(int index, string name) {
+    }
+
+    public void h(string value, int lineNumber, string xmlFragment) {
+    }
+
+    public void w(int index, string name) {
+    }
+
+    /// <summary>
+    /// Only the end of depth 1 asks the reader to finish a record. Errors are kept in v rather than
+    /// thrown, and the first one is never overwritten.
+    /// </summary>
+    public void q(int index) {
+      if (v == null)
+      try {
+        if (index == 1) {
+          reader.gg();
+        }
+      }
+      catch (bA e) {
+        v = e;
+      }
+    }
+
+    public void d(int index, string name) {
+    }
+
+    public void q(int index, string name, string url) {
+    }
+
+    public void M(string name, string value) {
+      if (ItW.I(name, "Content-Type")) {
+        value = value.ToLower();
+        // The check is "> 0", not ">= 0", so a value that begins with "charset=" is ignored.
+        // Example: "application/json; charset=utf-8 ;x" gives "utf-8".
+        if (value.IndexOf("charset=") > 0) {
+          charset = ItW.V(value, value.IndexOf("charset=") + 8);
+          // The cut at a space happens before the cut at ';', and a separator at index 0 is not
+          // cut. So the charset value must not start with a space or ';'.
+          if (charset.IndexOf(' ') > 0) {
+            charset = ItW.V(charset, 0, charset.IndexOf(' '));
+          }
+          if (charset.IndexOf(';') > 0) {
+            charset = ItW.V(charset, 0, charset.IndexOf(';'));
+          }
+        }
+        reader.at(charset);
+        reader.ai(value);
+      }
+      else if (ItW.I(name, "OData-Version") || ItW.I(name, "DataServiceVersion")) {
+        try {
+          reader.aU(value);
+        }
+        catch (bA e) {
+          v = e;
+        }
+      }
+      // The name is compared case-sensitively and the value exactly. Content-Type is lowercased
+      // above, so a required Content-Type value must be given in lower case to match.
+      if (!AL.fM(requiredHeader)) {
+        if (name.Equals(requiredHeader)) {
+          if (requiredValue.Equals(value)) {
+            headerMatched = true;
+          }
+        }
+      }
+    }
+
+    public void g(string tag, bool[] filter) {
+    }
+
+    public void c(byte[] chunk, string baseUri, string prefix, string name, bool[] filter) {
+    }
+
+    public void n(string name) {
+    }
+
+    public void t(string prefix, string name, string ns, string baseUri, string chunk, bool pruned) {
+    }
+
+    public void l(int depth) {
+    }
+
+    public void n(string prefix, int index, string name) {
+    }
+
+    /// <summary>
+    /// Runs for every chunk, so a missing required header is recorded as the error before the first
+    /// body chunk is decoded. Once an error is set, nothing further is decoded.
+    /// </summary>
+    public void c(int type, long position, int length, byte[] buffer) {
+      if ((!headerMatched) && (v == null)) {
+        v = new Ab("Could not find the required [" + requiredHeader + ": " + requiredValue + "]");
+      }
+      if (v == null && (type == 1))
+      try {
+        if (decoder == null) {
+          // The decoder is created on the first data chunk, so it uses whatever charset the
+          // Content-Type header left in place. A later header cannot change it.
+          decoder = new AC(charset, this);
+        }
+        decoder.m(buffer, 0, buffer.Length);
+        // The parser is only driven while the reader does not report itself done.
+        if (!reader.ga()) {
+          parser.j();
+        }
+      }
+      catch (bA e) {
+        v = e;
+      }
+      catch (System.Exception e) {
+        v = new Ab(e);
+      }
+    }
+
+    public void s(char[] buf, int start, int len) {
+      reader.te(buf, start, len);
+    }
+  }
+}
+
+namespace ceo190K {
+  internal class Vzq {
+    public string K = "";
+    public IOY<gEs> U= new IOY<gEs>();
+    public double I = -1;
+  }
+}
+
+namespace ceo190K {
+  internal class VzO : IComparer {
+    public string P = "";
+    public string R = "";
+    public string Q = "";
+    public string n = "";
+    public string v = "";
+    public string B = "";
+    public string H = "";
+    public bool h = true;
+    public bool x = false;
+    public bool C = false;
+    public IOY<gEP> K = null;
+
+    public int Compare(Object first, Object second) {
+      int result = String.Compare(((VzO) first).P, ((VzO) second).P,StringComparison.OrdinalIgnoreCase);
+
+      return result;
+    }
+  }
+}

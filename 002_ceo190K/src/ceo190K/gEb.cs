@@ -1,0 +1,715 @@
+using System.Linq;
+using System.Xml.XPath;
+using System;
+using ceo190K;
+namespace ceo190K {
+    internal class gEb : Vzt, Vzr, gV {
+        private bool includeEntityTypes;
+        internal bEb B = null;
+        private string currentPath = "";
+        private string currentText = "";
+        private IOH pendingComplexTypes = new IOH();
+        private System.Exception parseError = null;
+        private Vzm currentAssociation = null;
+        private VzX currentEntityType = null;
+        private VzC currentComplexType = null;
+        private gEs currentSchema = null;
+        private Vzq metadata = null;
+        private string serviceUrl = null;
+        private string contentType = "XML";
+        private gEX capabilities = new gEX();
+        private bool inTransformations = false;
+        private bool getAnnotations = false;
+        private bool getFunctions = false;
+
+        public gEb(IKd settings) {
+            dfv = settings;
+            string url = settings.nU("url");
+            if (!AL.fM(settings.nU(""))) {
+                url = settings.nU("");
+            }
+            if (!url.EndsWith("/")) {
+                url += "/";
+            }
+            if (propertyAttributes.V() == 0) {
+                lock (propertyAttributes) {
+                    if (propertyAttributes.V() == 0) {
+                        propertyAttributes.Add("name");
+                        propertyAttributes.Add("type");
+                        propertyAttributes.Add("nullable");
+                        propertyAttributes.Add("unicode");
+                        propertyAttributes.Add("maxlength");
+                    }
+                }
+            }
+            serviceUrl = url;
+            metadata = new Vzq();
+            metadata.K = url;
+            getAnnotations = AL.tH(settings.nU("getannotations"), false);
+            getFunctions = AL.tH(settings.nU("getfunctions"), false);
+            B = new bEb();
+            B.L(this);
+            B.Q(false);
+            B.r(false);
+            B.JL("CacheContent=false");
+        }
+
+        public void Y(bool value) {
+            this.includeEntityTypes = value;
+        }
+
+        public void at(string charset) {
+            B.JL("Charset=" + charset);
+        }
+
+        public void aU(string value) {
+            yf(value);
+        }
+
+        public bool ga() {
+            return false;
+        }
+
+        public void aO(bool value) {
+        }
+
+        public void ae(IN value) {
+        }
+
+        public void gz(string value) {
+        }
+
+        public void ai(string type) {
+            if (type.Contains("xml") || type.Contains("atom")) {
+                this.contentType = "XML";
+            } else {
+                this.contentType = type;
+            }
+        }
+
+        public override Vzq gX() {
+            return metadata;
+        }
+
+        public void ac(string value) {
+        }
+
+        public void te(char[] buffer, int offset, int count) {
+            if (parseError != null) {
+                return;
+            }
+            if (this.contentType.Equals("XML")) {
+                B.Q(buffer, offset, count);
+            } else {
+                parseError = Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
+            }
+        }
+
+        public static string r(string url) {
+            if (AL.fM(url)) {
+                return "-1.0";
+            }
+            if (!url.EndsWith("/")) {
+                url += "/";
+            }
+            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).n : null;
+        }
+
+        public static bool T(string url) {
+            if (AL.fM(url)) {
+                return false;
+            }
+            if (!url.EndsWith("/")) {
+                url += "/";
+            }
+            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).P : false;
+        }
+
+        public static bool S(string url) {
+            if (AL.fM(url)) {
+                return false;
+            }
+            if (!url.EndsWith("/")) {
+                url += "/";
+            }
+            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).b : false;
+        }
+
+        public static bool m(string url) {
+            if (AL.fM(url)) {
+                return false;
+            }
+            if (!url.EndsWith("/")) {
+                url += "/";
+            }
+            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).d : false;
+        }
+
+        public void gM() {
+            if (parseError != null) {
+                if (parseError is bA) {
+                    throw (bA)parseError;
+                }
+                throw new bA("xml", AL.QK(parseError));
+            }
+            metadata.I = dga;
+            bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);
+            if (includeEntityTypes) {
+                for (int index = 0; index < pendingComplexTypes.u(); index++) {
+                    gEA pending = (gEA)pendingComplexTypes.B(index);
+                    gEm pendingColumn = pending.j;
+                    foreach (gEs schema in metadata.U) {
+                        if (schema.i.ContainsKey(pending.R)) {
+                            ApplyComplexType(schema.i.E(pending.R), pendingColumn, pending.g);
+                        }
+                    }
+                }
+            }
+            foreach (gEs schema in metadata.U) {
+                schema.O.Sort(new VzH());
+                IOF keys = schema.B.I();
+                while (keys.nM()) {
+                    VzX entityType = schema.B.E((string)keys.nd());
+                    foreach (gEm column in entityType.K) {
+                        if (entityType.h.Contains(column.u) || entityType.h.Contains(schema.I + "." + column.u)) {
+                            column.D = true;
+                        }
+                    }
+                    ResolveNavigationTypes(entityType);
+                }
+                if (sortColumns) {
+                    keys = schema.B.I();
+                    while (keys.nM()) {
+                        VzX entityType = schema.B.E((string)keys.nd());
+                        entityType.K.Sort(new gEm());
+                        entityType.U.Sort(new VzO());
+                        foreach (VzO navigation in entityType.U) {
+                            if (AL.fM(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
+                                continue;
+                            }
+                            foreach (gEs other in metadata.U) {
+                                string qualifiedName = other.I + "." + navigation.B;
+                                string associationName = null;
+                                if (other.dhg.ContainsKey(qualifiedName)) {
+                                    associationName = qualifiedName;
+                                } else if (other.dhg.ContainsKey(navigation.B)) {
+                                    associationName = navigation.B;
+                                }
+                                if (associationName != null) {
+                                    if (navigation.K == null) {
+                                        navigation.K = new IOY<gEP>();
+                                    }
+                                    navigation.K.Add(other.dhg.E(associationName).Q);
+                                    break;
+                                }
+                            }
+                        }
+                    }
+                }
+                foreach (VzH entitySet in schema.O) {
+                    if (entitySet.b != null) {
+                        continue;
+                    }
+                    foreach (gEs other in metadata.U) {
+                        VzX entityType = null;
+                        if (other.B.ContainsKey(other.I + "." + entitySet.H)) {
+                            entityType = other.B.E(other.I + "." + entitySet.H);
+                        } else if (other.B.ContainsKey(entitySet.H)) {
+                            entityType = other.B.E(entitySet.H);
+                        } else if (entitySet.H.StartsWith(other.C + ".")) {
+                            string typeName = ItW.V(entitySet.H, other.C.Length + 1);
+                            if (other.B.Contains(typeName)) {
+                                entityType = other.B.E(typeName);
+                            } else if (other.B.Contains(other.I + "." + typeName)) {
+                                entityType = other.B.E(other.I + "." + typeName);
+                            }
+                        }
+                        if (entityType != null) {
+                            entitySet.b = entityType;
+                            break;
+                        }
+                    }
+                }
+            }
+            lock (capabilityCache) {
+                if (!capabilityCache.ContainsKey(serviceUrl)) {
+                    capabilities.n = string.Concat(metadata.I);
+                    capabilityCache.tk(serviceUrl, capabilities);
+                }
+            }
+        }
+
+        private void ResolveNavigationTypes(VzX entityType) {
+            foreach (VzO navigation in entityType.U) {
+                if (dga >= 4d) {
+                    string type = navigation.R;
+                    if (type.StartsWith("Collection(")) {
+                        navigation.R = ItW.V(type, 11, type.Length - 1);
+                        navigation.C = true;
+                    }
+                } else {
+                    foreach (gEs schema in metadata.U) {
+                        if (navigation.B == null || !schema.dhg.ContainsKey(navigation.B)) {
+                            continue;
+                        }
+                        Vzm association = schema.dhg.E(navigation.B);
+                        foreach (VzP end in association.a) {
+                            if (!end.y.Equals(navigation.n)) {
+                                continue;
+                            }
+                            foreach (gEs target in metadata.U) {
+                                if (target.B.ContainsKey(end.E)) {
+                                    navigation.R = target.B.E(end.E).M;
+                                    navigation.Q = target.I;
+                                    break;
+                                }
+                                if (target.B.ContainsKey(target.I + "." + end.E)) {
+                                    navigation.R = target.B.E(target.I + "." + end.E).M;
+                                    navigation.Q = target.I;
+                                    break;
+                                }
+                            }
+                            if (end.b.Equals("0..1") || end.b.Equals("1")) {
+                                navigation.C = false;
+                            } else {
+                                navigation.C = true;
+                            }
+                            break;
+                        }
+                        break;
+                    }
+                }
+            }
+        }
+
+        private string ResolveAlias(string type) {
+            if (!AL.fM(type) && !AL.fM(currentSchema.I) && !AL.fM(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
+                type = currentSchema.I + "." + ItW.V(type, currentSchema.C.Length + 1);
+            }
+            return type;
+        }
+
+        public void M(string text) {
+            currentText = text;
+        }
+
+        public void cn(string value) {
+        }
+
+        public void cl(string value) {
+        }
+
+        public void R(int code, string value) {
+        }
+
+        public void eU(string name, string[] values) {
+        }
+
+        public void a(string value) {
+        }
+
+        public void cw(string value) {
+        }
+
+        public void cd(string value) {
+        }
+
+        public void ey(string name, string value) {
+        }
+
+        public void eF(string name, string value) {
+        }
+
+        public void U(string uri, string localName, string qualifiedName, bool isEmpty) {
+            try {
+                if (parseError != null) {
+                    return;
+                }
+                currentPath = currentPath + "/" + StripPrefix(qualifiedName);
+                if (AL.tS(currentPath, "/edmx")) {
+                    string version = B.B("Version");
+                    if (!AL.fM(version) && version.Equals("4.0")) {
+                        dga = 4d;
+                        D(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                    }
+                } else if (AL.tS(currentPath, "/edmx/dataservices")) {
+                    double dataServiceVersion = -1d;
+                    double maxDataServiceVersion = -1d;
+                    string versionText = B.B("DataServiceVersion");
+                    string maxVersionText = B.B("MaxDataServiceVersion");
+                    if (!AL.fM(versionText)) {
+                        dataServiceVersion = AL.T(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                    }
+                    if (!AL.fM(maxVersionText)) {
+                        maxDataServiceVersion = AL.T(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                    }
+                    if (dataServiceVersion > dga) {
+                        dga = dataServiceVersion;
+                    }
+                    if (maxDataServiceVersion > dga) {
+                        dga = maxDataServiceVersion;
+                    }
+                    D(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                } else if (qualifiedName.Equals("Schema")) {
+                    gEs schema = new gEs();
+                    schema.I = B.B("Namespace");
+                    schema.C = B.B("Alias");
+                    currentSchema = schema;
+                    metadata.U.Add(schema);
+                } else if (qualifiedName.Equals("EntityType")) {
+                    VzX entityType = new VzX();
+                    entityType.T = AL.tH(B.B("Abstract"), false);
+                    entityType.k = B.B("BaseType");
+                    entityType.M = B.B("Name");
+                    for (int index = 0; index < B.S(); index++) {
+                        entityType.dfs.tk(B.K(index), B.m(index));
+                    }
+                    entityType.G = currentSchema.I;
+                    currentEntityType = entityType;
+                    currentSchema.B.tk(currentSchema.I + "." + entityType.M, entityType);
+                } else if (qualifiedName.Equals("EntitySet")) {
+                    VzH entitySet = new VzH();
+                    entitySet.H = B.B("EntityType");
+                    entitySet.K = B.B("Name");
+                    currentSchema.O.Add(entitySet);
+                    currentSchema.Y.tk(entitySet.H, entitySet);
+                } else if (qualifiedName.Equals("Singleton")) {
+                    VzH singleton = new VzH();
+                    singleton.H = B.B("Type");
+                    singleton.K = B.B("Name");
+                    singleton.Q = true;
+                    currentSchema.O.Add(singleton);
+                } else if (qualifiedName.Equals("NavigationPropertyBinding")) {
+                    VzH entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
+                    entitySet.d.tk(B.B("Path"), B.B("Target"));
+                } else if (getFunctions && qualifiedName.Equals("Function") || qualifiedName.Equals("Action")) {
+                    VzL function = new VzL();
+                    function.N = B.B("Name");
+                    function.F = B.B("EntitySetPath");
+                    function.W = qualifiedName.Equals("Action");
+                    string isBound = B.B("IsBound");
+                    if (!AL.fM(isBound)) {
+                        function.l = AL.tH(isBound, function.s);
+                    }
+                    currentSchema.K.Add(function);
+                } else if (currentPath.EndsWith("/EntityContainer/Annotation")) {
+                    if ("Org.OData.Aggregation.V1.ApplySupported".Equals(B.B("Term"))) {
+                        capabilities.P = true;
+                    }
+                } else if (capabilities.P && currentPath.EndsWith("/EntityContainer/Annotation/Record/PropertyValue")) {
+                    if ("Transformations".Equals(B.B("Property"))) {
+                        inTransformations = true;
+                    }
+                } else if (getFunctions && (qualifiedName.Equals("FunctionImport") || qualifiedName.Equals("ActionImport"))) {
+                    VzL function = null;
+                    string name = B.B("Name");
+                    foreach (VzL existing in currentSchema.K) {
+                        if (existing.N.Equals(name) && !existing.l) {
+                            function = existing;
+                            break;
+                        }
+                    }
+                    if (function == null) {
+                        function = new VzL();
+                        function.N = B.B("Name");
+                        currentSchema.K.Add(function);
+                    }
+                    function.Q = true;
+                    if (AL.fM(function.b)) {
+                        function.b = B.B("ReturnType");
+                    }
+                    if (AL.fM(function.p)) {
+                        function.p = B.B("EntitySet");
+                    }
+                    if (AL.fM(function.F)) {
+                        function.F = B.B("EntitySetPath");
+                    }
+                    string isBindable = B.B("IsBindable");
+                    string isComposable = B.B("IsComposable");
+                    string isSideEffecting = B.B("IsSideEffecting");
+                    if (!AL.fM(isBindable)) {
+                        function.s = AL.tH(isBindable, function.s);
+                    }
+                    if (!AL.fM(isComposable)) {
+                        function.O = AL.tH(isComposable, function.O);
+                    }
+                    if (!AL.fM(isSideEffecting)) {
+                        function.W = AL.tH(isSideEffecting, function.W);
+                    }
+                    function.Y = B.B("HttpMethod");
+                } else if (getFunctions && qualifiedName.Equals("ReturnType") && (currentPath.EndsWith("FunctionImport/ReturnType") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/ReturnType") || currentPath.EndsWith("Action/ReturnType"))) {
+                    gEC returnType = new gEC();
+                    returnType.m = B.B("EntitySet");
+                    returnType.g = B.B("EntitySetPath");
+                    returnType.l = ResolveAlias(B.B("Type"));
+                    VzL function = currentSchema.K.W();
+                    function.b = returnType.l;
+                    function.p = returnType.m;
+                    function.F = returnType.g;
+                } else if (getFunctions && (qualifiedName.Equals("Parameter") && currentPath.EndsWith("FunctionImport/Parameter") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/Parameter") || currentPath.EndsWith("Action/Parameter"))) {
+                    VzK parameter = new VzK();
+                    parameter.K = B.B("Type");
+                    string maxLength = B.B("MaxLength");
+                    string nullable = B.B("Nullable");
+                    string precision = B.B("Precision");
+                    string scale = B.B("Scale");
+                    string srid = B.B("SRID");
+                    if (!AL.fM(maxLength)) {
+                        parameter.y = AL.Mr(maxLength);
+                    }
+                    if (!AL.fM(nullable)) {
+                        parameter.dft = AL.tH(nullable, parameter.dft);
+                    }
+                    if (!AL.fM(precision) && AL.QJ(precision)) {
+                        parameter.T = AL.Mr(precision);
+                    }
+                    if (!AL.fM(scale) && AL.QJ(scale)) {
+                        parameter.B = AL.Mr(scale);
+                    }
+                    if (!AL.fM(srid)) {
+                        parameter.dfu = AL.Mr(srid);
+                    }
+                    parameter.r = B.B("Mode");
+                    parameter.e = B.B("Name");
+                    VzL function = currentSchema.K.W();
+                    function.K.Add(parameter);
+                } else if (qualifiedName.Equals("Association")) {
+                    Vzm association = new Vzm();
+                    association.n = B.B("Name");
+                    currentAssociation = association;
+                    currentSchema.dhg.tk(currentSchema.I + "." + association.n, association);
+                } else if (currentPath.EndsWith("Association/End")) {
+                    if (currentSchema.dhg.m() > 0) {
+                        VzP end = new VzP();
+                        end.b = B.B("Multiplicity");
+                        end.y = B.B("Role");
+                        end.E = ResolveAlias(B.B("Type"));
+                        currentAssociation.a.Add(end);
+                    }
+                } else if (currentPath.EndsWith("Association/ReferentialConstraint/Principal")) {
+                    currentAssociation.Q.C = B.B("Role");
+                } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent")) {
+                    currentAssociation.Q.M = B.B("Role");
+                } else if (currentPath.EndsWith("Association/ReferentialConstraint/Principal/PropertyRef")) {
+                    currentAssociation.Q.J = B.B("Name");
+                } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent/PropertyRef")) {
+                    currentAssociation.Q.u = B.B("Name");
+                } else if (this.includeEntityTypes) {
+                    if (qualifiedName.Equals("PropertyRef") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
+                        currentEntityType.h.Add(currentSchema.I + "." + B.B("Name"));
+                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
+                        gEm column = new gEm();
+                        column.u = B.B("Name");
+                        column.e = gEd.G(B.B("Type"));
+                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.w = B.B("MaxLength");
+                        if (!AL.fM(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
+                            column.x = AL.tm(B.B("Scale"), column.x);
+                        }
+                        if (!AL.fM(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
+                            column.U = AL.tm(B.B("Precision"), column.U);
+                        }
+                        for (int index = 0; index < B.S(); index++) {
+                            if (propertyAttributes.IndexOf(B.K(index).ToLower()) == -1) {
+                                column.M.tk(B.K(index), B.m(index));
+                            }
+                        }
+                        if (currentEntityType.h.Contains(currentSchema.I + "." + column.u)) {
+                            column.a = true;
+                        } else {
+                            column.a = false;
+                        }
+                        currentEntityType.K.Add(column);
+                        currentEntityType.E.tk(column.u, column);
+                        string type = column.e;
+                        if (column.e.IndexOf("Collection(") == 0) {
+                            type = ItW.V(type, 11, type.Length - 1);
+                            column.e = type;
+                            column.P = true;
+                        }
+                        ResolveComplexType(column, type);
+                    } else if (qualifiedName.Equals("Annotation")) {
+                        if (getAnnotations) {
+                            bool onProperty = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
+                            bool onEntityType = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
+                            if (onProperty || onEntityType) {
+                                VzN annotation = new VzN();
+                                for (int index = 0; index < B.S(); index++) {
+                                    annotation.x.tk(B.K(index), B.m(index));
+                                }
+                                if (onProperty) {
+                                    gEm column = currentEntityType.K.W();
+                                    if (column.E == null) {
+                                        column.E = new IOY<VzN>();
+                                    }
+                                    column.E.Add(annotation);
+                                } else if (onEntityType) {
+                                    if (currentEntityType.l == null) {
+                                        currentEntityType.l = new IOY<VzN>();
+                                    }
+                                    currentEntityType.l.Add(annotation);
+                                }
+                            }
+                        }
+                    } else if (qualifiedName.Equals("NavigationProperty")) {
+                        VzO navigation = new VzO();
+                        navigation.P = B.B("Name");
+                        if (dga >= 4d) {
+                            if (!AL.fM(B.B("containstarget"))) {
+                                navigation.x = AL.tH(B.B("containstarget"), false);
+                            }
+                            navigation.H = B.B("Partner");
+                            navigation.R = B.B("Type");
+                            navigation.h = AL.tH(B.B("Nullable"), true);
+                        } else {
+                            navigation.n = B.B("ToRole");
+                            navigation.v = B.B("FromRole");
+                            navigation.B = B.B("Relationship");
+                        }
+                        currentEntityType.U.Add(navigation);
+                    } else if (qualifiedName.Equals("ReferentialConstraint")) {
+                        if (dga >= 4d && currentEntityType.U.V() > 0) {
+                            VzO navigation = currentEntityType.U.W();
+                            gEP constraint = new gEP();
+                            constraint.p = B.B("Property");
+                            constraint.F = B.B("ReferencedProperty");
+                            if (navigation.K == null) {
+                                navigation.K = new IOY<gEP>();
+                            }
+                            navigation.K.Add(constraint);
+                            if (currentEntityType.E.ContainsKey(constraint.p)) {
+                                currentEntityType.E.E(constraint.p).d = navigation;
+                            }
+                        }
+                    } else if (qualifiedName.Equals("ComplexType")) {
+                        VzC complexType = new VzC();
+                        complexType.k = B.B("Name");
+                        complexType.b = B.B("BaseType");
+                        complexType.i = currentSchema.I;
+                        currentComplexType = complexType;
+                        currentSchema.i.tk(complexType.i + "." + complexType.k, currentComplexType);
+                    } else if (qualifiedName.Equals("EnumType")) {
+                        VzY enumType = new VzY();
+                        enumType.k = B.B("Name");
+                        string isFlags = B.B("IsFlags");
+                        string underlyingType = B.B("UnderlyingType");
+                        if (!AL.fM(isFlags)) {
+                            enumType.B = AL.tH(isFlags, false);
+                        }
+                        if (!AL.fM(underlyingType)) {
+                            enumType.R = underlyingType;
+                        }
+                        enumType.i = currentSchema.I;
+                        currentComplexType = enumType;
+                        currentSchema.i.tk(enumType.i + "." + enumType.k, currentComplexType);
+                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/complextype/property")) {
+                        gEm column = new gEm();
+                        column.u = B.B("Name");
+                        column.e = B.B("Type");
+                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.w = B.B("MaxLength");
+                        column.a = false;
+                        ResolveComplexType(column, column.e);
+                        currentComplexType.R.Add(column);
+                    }
+                }
+            } catch (System.Exception ex) {
+                parseError = ex;
+            }
+        }
+
+        public void i(string uri, string localName, string qualifiedName, bool isEmpty) {
+            try {
+                qualifiedName = StripPrefix(qualifiedName);
+                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
+                    VzN annotation = currentEntityType.K.W().E.W();
+                    if (annotation.K == null) {
+                        annotation.K = new IOY<string>();
+                    }
+                    annotation.K.Add(currentText);
+                } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
+                    if (AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
+                        gEm column = currentEntityType.K.W();
+                        if (column.E == null) {
+                            column.E = new IOY<VzN>();
+                        }
+                        column.E.W().x.tk("String", currentText);
+                    } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
+                        if (currentEntityType.l == null) {
+                            currentEntityType.l = new IOY<VzN>();
+                        }
+                        currentEntityType.l.W().x.tk("String", currentText);
+                    }
+                }
+                if (parseError == null) {
+                    currentPath = ItW.V(currentPath, 0, currentPath.LastIndexOf('/'));
+                }
+                if (inTransformations) {
+                    if (qualifiedName.Equals("PropertyValue")) {
+                        inTransformations = false;
+                    } else if (qualifiedName.Equals("String")) {
+                        if (currentText.Equals("aggregate")) {
+                            capabilities.P = true;
+                        } else if (currentText.Equals("filter")) {
+                            capabilities.T = true;
+                        } else if (currentText.Equals("groupby")) {
+                            capabilities.b = true;
+                        }
+                    }
+                }
+            } catch (System.Exception ex) {
+                parseError = ex;
+            }
+        }
+
+        private void ResolveComplexType(gEm column, string type) {
+            if (column.e.StartsWith("Edm.")) {
+                return;
+            }
+            if (currentSchema.i.ContainsKey(column.e)) {
+                ApplyComplexType(currentSchema.i.E(column.e), column, currentEntityType);
+                if (column.t is VzY) {
+                    column.e += ".Edm.String";
+                }
+            } else {
+                gEA pending = new gEA();
+                pending.g = currentEntityType;
+                pending.j = column;
+                pending.R = ResolveAlias(column.e);
+                pendingComplexTypes.Add(pending);
+            }
+        }
+
+        private void ApplyComplexType(VzC complexType, gEm column, VzX entityType) {
+            column.t = complexType;
+            if (AL.fM(complexType.b)) {
+                return;
+            }
+            VzC baseType = null;
+            foreach (gEs schema in metadata.U) {
+                if (schema.i.ContainsKey(complexType.b)) {
+                    baseType = schema.i.E(complexType.b);
+                    break;
+                }
+            }
+            if (baseType != null) {
+                ApplyComplexType(baseType, column, entityType);
+            }
+        }
+
+        private string StripPrefix(string name) {
+            int colon = name.IndexOf(':');
+            if (colon == -1) {
+                return name;
+            }
+            return ItW.V(name, colon + 1);
+        }
+
+        public void gg() {
+        }
+
+        private static IOY<string> propertyAttributes = new IOY<string>();
+        private static INq<string, gEX> capabilityCache = new INq<string, gEX>();
+    }
+
+}

@@ -1,0 +1,729 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ceo190K{
+/// <summary>
+/// The get object tries to find a 'folder' or an 'item' based upon the values present.
+/// it is hard to determine this upfront, so we need to do is as well.
+/// </summary>
+internal class gIC:gIA, IW,HV{
+  /// <summary>
+  /// The recurrence arrays v, recurringValues, recurringTypeElements and recurringMasterValues are
+  /// read by a shared index, so they must stay the same length and in matching order.
+  /// </summary>
+  static gIC(){
+    calendarTables="calendar";
+    v=new string[]{"IsRecurring"};
+    recurringValues=new string[]{"true"};
+    // This list is split on commas to fan one {rec_type} column out into one field per type, and
+    // is also searched with IndexOf to turn a lowercased element name back into its original
+    // casing.
+    recurrenceTypes="RelativeYearlyRecurrence,AbsoluteYearlyRecurrence,RelativeMonthlyRecurrence,AbsoluteMonthlyRecurrence,WeeklyRecurrence,DailyRecurrence,DailyRegeneration,WeeklyRegeneration,MonthlyRegeneration,YearlyRegeneration";
+    recurrenceDurations="NoEndRecurrence,EndDateRecurrence,NumberedRecurrence";
+    recurringTypeElements=new string[]{"CalendarItemType"};
+    recurringMasterValues=new string[]{"RecurringMaster"};
+    getItemOperation="ewsGetItem";
+    getFolderOperation="ewsGetFolder";
+    findItemOperation="ewsFindItem";
+    findFolderOperation="ewsFindFolder";
+    // maxPageSize is the page step used in content mode: page n starts at offset 250*(n-1), so
+    // page 3 starts at 500.
+    maxPageSize=250;
+  }
+
+  /// <summary>
+  /// This maps a lowercased column name to its schema casing, so response element names can be
+  /// looked up without regard to case.
+  /// </summary>
+  private IOj columnNames=new IOj();  
+  /// <summary>
+  /// This maps a lowercased xpath, with {key} replaced by "/index", to a lowercased column name;
+  /// L() uses it to match flattened response names to columns.
+  /// </summary>
+  private INq<string,string> xpathIndex=new INq<string,string>();
+	
+	
+  /// <summary>
+  /// This picks one of four operations (get or find, item or folder), builds the field list and the
+  /// paging values on r, and then runs the operation or returns early when nothing is left to
+  /// fetch.
+  /// </summary>
+  public void R(IKd connection){
+	  context=connection;
+    B(connection,true);
+    
+    //we need the body type
+    string bodytype=null;
+    if(AL.tS(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
+    else if(AL.tS(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
+    else if(AL.tS(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
+    
+    r.yh("bodytype",bodytype); 
+        
+		string filter=base.U.B(r);
+    string sortorder=base.U.u();
+    string select=this.ExpandSelection(base.U.o(),base.c);
+    string itemid="";
+    string folderid="";
+    limit=((SqlSelectStatement)base.O.GetStatement()).GetLimit();
+    string operation="";
+    string parentfolderid="";
+    
+    //cache the content setting
+    includeContent=AL.tH(y.GetConnectionProperty("IncludeContent"),false) && !ItW.I(base.c,"Folders") && !ItW.I(base.c,"Calendar_OptionalAttendees") && !ItW.I(base.c,"Calendar_RequiredAttendees");
+    
+    //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
+    useCalendarView=AL.tH(r.nX("UseCalendarView"),false);
+
+    // The calendar view fixes its own range, so any WHERE-derived filter is dropped here.
+    if(useCalendarView){
+      filter="";
+    }
+
+    // Without content, a single get-item is always used, and its id comes from ItemId or is
+    // derived from the filter further down.
+    if(!includeContent){
+      operation=getItemOperation;
+    }else{
+      //get operation
+      //if this is a folder search and no filter was specified, we could do a getfolder, however this only handles one folder
+      if(!AL.fM(context.nU("operationname"))){
+        operation=context.nU("operationName");
+      }else{
+        
+        // These are plain substring tests on the filter XML. Only a filter with no And or Or, a
+        // first row with a limit of one, or a comma-separated id list can be served by a direct
+        // get.
+        bool filter_folder=filter.Contains("folder:FolderId");
+        bool filter_item=filter.Contains("item:ItemId");
+        bool multiple_and=filter.Contains("<t:And>");
+        bool multiple_or=filter.Contains("<t:Or>");
+        
+        if(filter_item){//item search
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
+        }else if(filter_folder){//folder search
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
+        }
+      }
+    }
+    
+    // Find-folder keeps parentfoldername so that all folders are searched. Every other operation
+    // clears it.
+    if(!operation.Equals(findFolderOperation)){//no need for this if we are doing a find folders, get them all
+      r.yh("parentfoldername","");//we cannot do a multiple select and specify the parentfoldername, meaning that the default (inbox) folder may be returned
+    }
+    
+    //if the operation is still empty, doing a getItem is pointless as you do not communicate the folder
+    if(operation.Length==0){
+      operation=AL.tS(base.c,"Folders")?findFolderOperation:findItemOperation;
+    }
+
+    //cache the parent folder id to ensure that folders match filters
+    parentfolderid=base.U.G();
+    r.yh("parentfolderid", parentfolderid);
+		
+    //limits
+		int nextpage=0;
+		pageSize=0;
+		bool NextPageAlreadySpecified=false;
+    
+		IrX referenceschema=context.qJ();
+		referenceschema.yh("query:table", base.c); 
+		referenceschema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
+		
+    //build the cell names and values that are required
+    foreach(ColumnInfo column in djh.A()){
+      string val_column=column.GetColumnName();
+      string val_xpath=AL.tN(column.GetExtraInfo("other:xPath"),"");
+      string val_uri=AL.tN(column.GetExtraInfo("other:fielduri"),"");
+      string val_index=AL.tN(column.GetExtraInfo("other:fieldindex"),"");
+      string val_operation=AL.tN(column.GetExtraInfo("other:operation"),"");
+      string val_folders=AL.tN(column.GetExtraInfo("other:fieldfolders"),"");
+      
+      // A column with no xPath defaults to "<table element>/<column name>".
+      val_xpath=AL.fM(val_xpath)?gIA.N(base.c)+"/"+val_column:val_xpath;
+      
+      //build the partial response depending upon the xpath
+			if(!select.Equals("*")&&gIA.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
+				continue;
+			}
+			
+      //the specific field is not valid if this operation is fingitem/folder and the xpath is not implicitly defined
+      if(operation.Equals(getItemOperation)
+        || operation.Equals(getFolderOperation)
+        || ((operation.Equals(findItemOperation) & val_operation.Equals(findItemOperation))
+          ||
+            (
+              ((operation.Equals(findFolderOperation)) && (AL.fM(val_folders) || (!AL.fM(folderid) && val_folders.IndexOf(folderid)>-1))) 
+            )
+          )
+        ){
+                
+        if(!columnNames.ContainsKey(val_column)){
+          columnNames.j(val_column.ToLower(),val_column);
+        }
+        
+			//there is certain columns that are 'special', such as recurrence related data and use a qualifier e.g. recType 
+			if(val_xpath.IndexOf("{rec_type}")>-1){//special case that returns multiple columns for one recType has been passed
+			  // One schema column becomes one field per recurrence type. Only Recurrence_Interval
+			  // gets a type prefix in its name, for example
+			  // "WeeklyRecurrence_Recurrence_Interval"; other columns keep their name on every
+			  // copy.
+			  string[] rec_types=AL.mA(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  foreach(string recType in rec_types){
+		      if(AL.tS(val_column,"Recurrence_Interval")){
+            r.yh("fieldname#",recType+"_"+val_column);
+					}else{
+            r.yh("fieldname#",val_column);
+					}
+            r.yh("fieldotherxpath#",val_xpath.Replace("{rec_type}",recType));
+            r.yh("fielduri#",val_uri);
+            r.yh("fieldindex#",val_index);
+            // The xpath index key keeps the literal {rec_type} placeholder, so all the type copies
+            // collapse into a single index entry.
+            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+              
+				}
+			}else if(val_xpath.IndexOf("{rec_dur}")>-1){//special case that returns multiple columns for one recType has been passed
+			  string[] rec_durs=AL.mA(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  foreach(string recDur in rec_durs){
+		      if(AL.tS(val_column,"Recurrence_StartDate")){
+            r.yh("fieldname#",recDur+"_"+val_column);
+					}else{
+            r.yh("fieldname#",val_column);
+					}
+            r.yh("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
+            r.yh("fielduri#",val_uri);
+            r.yh("fieldindex#",val_index);
+            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+			  }
+			
+			}else{
+        r.yh("fieldname#",val_column);
+        r.yh("fieldotherxpath#",val_xpath);
+        r.yh("fielduri#",val_uri);
+        r.yh("fieldindex#",val_index);
+        xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+			}
+			}
+    }
+    
+    if(!AL.fM(filter)){
+      r.yh("filter",filter);
+    }
+    if(!AL.fM(sortorder)){
+      r.yh("sortorder",sortorder);
+    }
+    if(limit>0){
+      r.yh("limit",limit+"");
+    }
+    if(!AL.fM(select)){
+      r.yh("select",select);
+    }
+    r.yh("url",context.nU("server"));
+    r.yh("foldername", base.c.ToLower());
+    
+    
+    //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
+    //this occurs before applying the next page variable, because this only applies to item searches
+    //another gotcha here is that we cannot specify page size and calendar view when doing a request, so we have to apply limits manually
+    if(!AL.fM(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
+      includeContent=false;
+    }
+    if(operation.Equals(getItemOperation) && !includeContent){
+      itemid=AL.fM(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
+		}
+		
+    //give preference to the next page, which gets assigned to itemid@id and operattion for the next execute
+    if(!AL.fM(context.nU("rows@next"))){
+      // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
+      // on the previous pass and drives the resume here.
+      string[] next=AL.OE(context.nU("rows@next"),false,'|');
+      nextpage=AL.tm(next[0], -1);
+      
+      //do not allow the next page to exceed the limit specified
+      if(nextpage>0 && nextpage<limit){
+        limit=nextpage;
+      }
+      
+      rowIndex=AL.tm(next[1], -1);
+      NextPageAlreadySpecified=AL.tH(next[2],operation.Equals(getItemOperation));
+      r.yh("nextpage", rowIndex+"");
+      
+      if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
+        this.page=AL.Mr(next[3]);
+        // In content mode the offset sent is derived from the page number: page 2 gives 250.
+        r.yh("nextpage", (maxPageSize*(this.page-1))+"");
+      }else{
+       //this is set by the caller, and is really used by the execute loop to exit the loop - however this needs to be persisted to the next request - even though this value should be what we are going to retrieve anyway 
+        r.yh("nextpage", rowIndex+"");
+      }
+    }
+    
+    //there are two different mechanisms for applying page size, and we need to get the page size limit from somewhere
+    //if we are doing finditem with paging, we need to use calendarview
+    if(includeContent){
+      // The last page is trimmed to the limit. With limit 300 on page 2, pageSize is 300-250=50.
+      if(limit>0 && limit<(maxPageSize*this.page)){
+          pageSize=limit-(maxPageSize*(this.page-1));
+        }else{
+          pageSize=maxPageSize;
+      }
+      r.yh("pagesize",pageSize+"");
+    }else if(!AL.fM(y.GetConnectionProperty("pagesize"))){
+      pageSize=AL.Mr(y.GetConnectionProperty("pagesize"));
+      // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
+      // exactly at the limit.
+      if(limit>0 && (pageSize+rowIndex)>limit){
+        pageSize=(limit-rowIndex);
+      }else if(nextpage>0 && (rowIndex+pageSize)>nextpage){
+        pageSize=(nextpage-rowIndex);
+      }
+      r.yh("pagesize",pageSize+"");
+    }
+		
+    // Nothing is requested when the previous pass finished, the limit is reached, or the computed
+    // page size is zero.
+    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || pageSize==0){
+      return;
+    }
+    
+    //we can optimise the request - by using an ItemId ref if the operation and the searched id match - rather than two requests
+    //however we can only do this if findfolders was not used
+    if(includeContent){
+      // In content mode a find-item first collects the ids. An empty result ends the query without
+      // a second request.
+      itemid=this.FindItemIds();
+		  if(AL.fM(itemid)){
+				return;
+		  }//otherwise use the provided itemid
+		}
+		
+    // Old rows are cleared here, because Ut appends every response to e during the call below.
+    e.Clear();
+		bool calendarview_support=false;
+    //a specific item is specified - do the operation directly here
+    if(operation.Equals(getItemOperation)){
+			r.yh("ItemId",itemid);
+      context.ci(new ggW(),r,this);
+		}else if(operation.Equals(findItemOperation)){
+
+			context.ci(new ggA(),r,this);
+			calendarview_support=true;
+		
+		}else if(operation.Equals(getFolderOperation)){
+         context.ci(new ggu(),r,this);
+		
+    }else if(operation.Equals(findFolderOperation)){
+         context.ci(new ggb(),r,this);
+		
+		
+		//unknown operation mapping for the assigned value
+		}else{
+         throw new bA("ExchangeException","The operation ["+operation+"] has not been mapped.");
+		}
+		
+		// Only find-item results are flattened through xpathIndex by L(); the other operations
+		// publish through u().
+		if(calendarview_support){
+			L();	
+		}else{
+			u();
+		}
+	}
+	
+  /// <summary>
+  /// For calendar tables, selecting IsRecurring also pulls in CalendarItemType, because the
+  /// recurring value is resolved from it.
+  /// </summary>
+  private string ExpandSelection(string selection,string table){//select and selection required for operation, used to define whether to return recurrence derivied data items
+    string result;
+    bool isCalendar=calendarTables.IndexOf(table.ToLower())>=0;
+    if(!isCalendar){
+      result=selection;
+    }else{
+      //calendar searches - special case - as recurrence derived items are contributing to applicable column sets, we have to
+      //search the rec-XXX values that are returned, in case the information is present
+      
+      //copy the selection and append
+      string expanded=selection;
+      for(int index=0;index<v.Length;index++){
+        if(expanded.IndexOf(v[index])>-1
+          && expanded.IndexOf(recurringTypeElements[index])<0
+          ){
+          expanded=expanded+","+recurringTypeElements[index];
+        }
+      }
+      result=expanded;
+    }
+    
+    return result;
+  }
+  
+	/// <summary>
+	/// If the type element is missing or is not RecurringMaster, the value is replaced with the
+	/// fixed recurring value "true"; otherwise the value passed in is kept.
+	/// </summary>
+	private string ResolveRecurringValue(int index,IKq response,string prefix,string value){
+		//now make the call to scan the returned elements - there is always a structure existing before now 
+		string result=value;
+		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
+	 	if(AL.fM(typeValue) || !ItW.I(typeValue,recurringMasterValues[index])){
+		 	result=recurringValues[index];
+		}
+		return result;
+	}
+  /// <summary>
+  /// This publishes one row per response from the get and folder operations, and stops once
+  /// rowIndex reaches a positive limit.
+  /// </summary>
+  public void u(){
+    bool done=false;
+    string pagingOffset="";
+    string totalInView="";
+    string includesLast="";
+    for(int index=0;index<e.u() && !done;index++){
+      IKq response=(IKq)e.B(index);
+      // A response that carries TotalItemsInView is paging metadata, not a row.
+      if(!AL.fM(response.Q("TotalItemsInView"))){
+      
+        pagingOffset=response.Q("IndexedPagingOffset");
+        totalInView=response.Q("TotalItemsInView");
+        includesLast=response.Q("IncludesLastItemInRange");
+        
+      }else{
+
+       //check the schema to ensure it matches the response structure
+        IOH elements=response.u("ews:*");
+        for(int position=0;position<elements.u();position++){
+          string name=(string)elements.m(position);//the xml items are 4 prefixed 
+          name=ItW.V(name,4);//remove leading ews:
+          if(columnNames.ContainsKey(name)){
+						string column=(string)columnNames.p(name);
+						string value="";
+            // A repeated element is published as several "column#" values instead of a single
+            // value.
+            if(response.x(name)>1){
+              IOH values=response.u(name);
+              foreach(var item in values){             
+                  context.Ul(AL.fb(column+"#"),item.ToString());
+              }
+            }else{
+	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
+	            int recurringIndex=gIA.m(v,column);
+	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
+							context.Ul(AL.fb(column),value);
+						}
+          }
+        }
+
+        rowIndex++;
+        
+        if(includeContent){
+          // The page number is incremented here, so the next R() call starts at the following
+          // 250-row block.
+          context.Ul("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
+        }
+
+        if(AL.tS(base.c,"Calendar_ModifiedOccurrences")){
+          context.Ul("itemid",context.nU("ItemId"));//ensure the itemId is persisted
+        }
+        context.qP();//publish current result
+				    
+				done=(limit>0 ? (rowIndex==limit) : false);
+      }
+      
+    }
+
+  }
+  	/// <summary>
+  	/// This flattens find-item responses, whose element names have the form "prefix:parent_child",
+  	/// into columns through xpathIndex.
+  	/// </summary>
+  	public void L(){
+	    bool done=false;
+	    string pagingOffset="";
+	    string totalInView="";
+	    string includesLast="";
+		for(int index=0;index<e.u() && !done;index++){
+	      IKq response=((IKq)e.B(index));
+	      if(!AL.fM(response.Q("TotalItemsInView"))){
+	      
+	        pagingOffset=response.Q("IndexedPagingOffset");
+	        totalInView=response.Q("TotalItemsInView");
+	        includesLast=response.Q("IncludesLastItemInRange");
+	        
+	      }else{
+			//get the names from the response
+			IOH names=response.u("*");
+			for(int position=0;position<names.u();position++){
+				string name=(string)names.m(position);
+				// Only names with both a prefix and a path separator can map to an indexed xpath.
+				if (name.Contains("_") && name.Contains(":"))
+				{
+					string prefix=ItW.V(name,0,name.IndexOf(":"));
+					string key=BuildIndexKey(name,response,names).Replace("_","/").Replace(":","/");
+					if(xpathIndex.ContainsKey(key)){
+						//deal with the odd item within a collection being indexed by id, whilst we normally use name
+						string value=GetIndexedValue(name,response);
+						string column=ResolveColumnName(name,key,response);
+						int recurringIndex=gIA.m(v,column);
+						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
+						context.Ul(
+							AL.fb(column),
+							value);
+					}
+				}
+				
+			}
+			// The calendar view always restarts at offset 0 and reports its range as complete,
+			// while indexed paging carries the server offset forward.
+			if (useCalendarView) { context.Ul(("rows@next"), totalInView + "|0|true"); } else if (!done) { context.Ul(("rows@next"), totalInView + "|" + pagingOffset + "|" + includesLast); }
+	      	context.qP();
+	      	this.rowIndex++;
+            done=(limit>0 ? (rowIndex==limit) : false);
+	      }
+	    }
+	  }
+  /// <summary>
+  /// this method is used in conjunation with xpathIndex
+  /// 
+  /// collections are reported with an @key suffix; these are resolved to an indexed path (name[n]), and children of a previously
+  /// discovered collection get the key of that collection appended, so that the value can be matched to its column.
+  /// a collection that is supposed to infer a new table returns an empty key so it is not parsed again.
+  /// </summary>
+ 
+ 	private string BuildIndexKey(string name,IKq response,IOH names){
+    string key;
+    // This branch handles a collection marker whose value names a known column. A trailing digit
+    // in the value becomes a zero-based index, so "...3" gives "[2]".
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
+      //this is a collection
+		  string keyValue=response.Q(name);
+      name=name.Replace("@key","");
+      if(AL.QJ(ItW.V(name,name.LastIndexOf('_')).Replace("_",""))){
+		    name=ItW.V(name,0,name.LastIndexOf("_"));
+      }
+      //cut off the tags suffix and save the remaining string - convert to a base index
+      int rows = 0;
+      if(AL.QJ(ItW.V(keyValue,keyValue.Length - 1))){
+        rows=AL.tm(ItW.V(keyValue,keyValue.Length-1),0) - 1;
+      }
+      
+      key=name+"["+rows+"]";
+      
+    }else if(names.Contains(ItW.V(name,0, name.LastIndexOf('_'))+"@key")){
+      //this is a previously discovered collection, so append the key found
+      string parentKey=response.Q(ItW.V(name,0, name.LastIndexOf('_'))+"@key").ToLower();
+      //get the base index
+      string baseName=ItW.V(name,0, name.LastIndexOf("_"));
+      if(AL.QJ(ItW.V(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
+        baseName=ItW.V(baseName,0,baseName.LastIndexOf('_'));
+      } 
+     
+      // A child of a known collection is keyed as "base/parentKey" followed by the child's own
+      // "_suffix".
+      key=baseName+"/"+parentKey+ItW.V(name, name.LastIndexOf('_'));
+    }else if(names.Contains(name+"@key")){
+      //this is also a collection but is supposed to infer a new table 
+      //return the special value so it is not parsed again
+      key="";
+    }else{
+      //return the normal value
+      key=name;
+    }
+    
+    return key;
+  }
+  
+  private string GetIndexedValue(string name,IKq response){
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
+      name=name.Replace("@key","");    
+      int index=0;
+      if(AL.QJ(ItW.V(name,name.LastIndexOf('_')).Replace("_",""))){
+        index=AL.tm(ItW.V(name,name.LastIndexOf('_')).Replace("_",""),0);
+		    name=ItW.V(name,0,name.LastIndexOf("_"));
+      }
+      // Indexed values are stored one-based: a suffix of _0 reads "name#1".
+      return response.Q(name+"#"+(++index));
+    }else{
+      return response.Q(name);
+    }  
+  
+	}
+  
+  private string ResolveColumnName(string name,string key,IKq response){
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
+      return response.Q(name);
+    }else{
+      // The column is found through xpathIndex and then columnNames, so the key must match one
+      // that was registered in R().
+      return (string)columnNames.p(xpathIndex.E(key));
+    }
+  
+  }
+  
+  private int rowIndex=0;
+  private int limit=0;
+  private int page=1;
+  
+  /// <summary>
+  /// creates an operation to get all matching itemids and concatenates them to build a complex searchitemsidentifier
+  /// </summary>
+  private string FindItemIds(){
+    IrX request=context.qJ();
+    AL.OW(r, request,false);//we must specify a selection list
+    request.yh("select", "itemid");
+		IrX[] results=context.Ug(new ggA(),request);
+    
+    totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
+    includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);
+    
+    ItP ids=new ItP();
+    string idColumn="itemid@id";
+    string itemids="";
+    // At most `limit` ids are kept when a limit is set. Rows with an empty id do not use up the
+    // count.
+    bool limited=limit>0;
+    int remaining=limited?limit:-1;
+    
+    // With only the metadata row, there are no ids, and the range is treated as complete.
+    if (results.Length > 1) { //more than one result
+      string[] schema=results[1].nO();
+      foreach(string name in schema){
+        if(name.EndsWith(":itemid@id")){
+          idColumn=name;
+          break;
+         }
+      }
+      foreach(IrX result in results){
+        if(AL.fM(result.nX(idColumn)) || (limited && remaining--<=0)){
+          continue;
+        }
+        ids.lq(result.nX(idColumn)).lq(",");
+      }
+      // The trailing comma is removed from the joined id list, for example "a,b,".
+      if(ids.T()>0 && ids.f(ids.T()-1)==','){
+        itemids=ItW.C(ids,0,ids.T()-1);
+      }
+    
+    }else{
+      includesLastItemInRange=true;
+    }
+    
+    return itemids;
+  }
+  
+  public string c(){
+    ItP info=new ItP();
+    info.lq("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
+    info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
+    info.lq("<output name='id'             desc='Id of the returned entity.' />");
+    info.lq("<output name='*'              desc='Entities may be returned with many values.' />");
+    info.lq("</mirorel:info>");
+
+    string description=info.ToString();
+
+    return description;
+  }
+
+  public void Ut(IrX result){
+    IKq response=((IrH)result).D();//we need to serialise to a reponses object
+    // A Folders query with no ews elements is not added as a row. Every other response is always
+    // kept.
+    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").u()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
+    //search the responses for collections that we wish to simplify for the actual complex datatype collection
+    //for recurrence style items, the recurrence object ends up looking like this
+    //we have to find the complex structures that become arrays (they do when when there is more than one)
+    //<rstat:RecurrenceList>
+    //    <rstat:RelativeYearlyRecurrence>
+    //        <rstat:DaysOfWeek>Monday</rstat:DaysOfWeek>
+    //        <rstat:RecurrencePeriod>0</rstat:RecurrencePeriod>
+    //        <rstat:StartDate>2014-02-28T05:59:15Z</rstat:StartDate>
+    //    </rstat:RelativeYearlyRecurrence>
+    //    <rstat:NoEndRecurrence>
+    //        <rstat:StartDate>2014-02-28T05:59:15Z</rstat:StartDate>
+    //    </rstat:NoEndRecurrence>
+    //</rstat:RecurrenceList>
+    //------------------------
+    
+    //if we get two, or find the recurrence type and duration we can start munging
+    IOH recurrences=response.u("recurrence_*recurrence"); 
+
+    // Exactly two recurrence child elements mean one type plus one duration, in either order. The
+    // two checks below cover both orders.
+    if(recurrences.u()==2){//this is a complex element with two subsets - i.e. not the array - so would give erroneous data if we shortcut by JUST using indexers 
+      //just look for the ones we want
+      string first=recurrences.B(0).ToString().Replace("recurrence_","");
+      string second=recurrences.B(1).ToString().Replace("recurrence_","");
+		  
+			if(recurrenceTypes.ToLower().IndexOf(first)>-1 && recurrenceDurations.ToLower().IndexOf(second)>-1){
+				int typeIndex=recurrenceTypes.ToLower().IndexOf(first);
+				int durationIndex=recurrenceDurations.ToLower().IndexOf(second);
+				
+				response.yc("ews:Recurrence_Type",ItW.V(recurrenceTypes,typeIndex,typeIndex+first.Length));
+				response.yc("ews:Recurrence_Duration",ItW.V(recurrenceDurations,durationIndex,durationIndex+second.Length));
+			}else if(recurrenceTypes.ToLower().IndexOf(second)>-1 && recurrenceDurations.ToLower().IndexOf(first)>-1){
+				int typeIndex=recurrenceTypes.ToLower().IndexOf(second);
+				int durationIndex=recurrenceDurations.ToLower().IndexOf(first);
+				
+				response.yc("ews:Recurrence_Type",ItW.V(recurrenceTypes,typeIndex,typeIndex+second.Length));
+				response.yc("ews:Recurrence_Duration",ItW.V(recurrenceDurations,durationIndex,durationIndex+first.Length));
+			}
+    }
+		
+		if(result.nJ("*:*_recurrence_interval").Length>0){
+			string name=result.nJ("*:*_interval")[0];
+			if(!AL.fM(name)){
+				result.yh("ews:Recurrence_Interval",result.nX(name));
+				// The type name is the element name with the 4-character prefix and the
+				// 20-character "_recurrence_interval" suffix removed.
+				result.yh("ews:Recurrence_Type",ItW.V(name, 4, name.Length-20));
+			}
+		}
+		
+		if(result.nJ("*:*_recurrence_startdate").Length>0){
+			string name=result.nJ("*:*_recurrence_startdate")[0];
+			if(!AL.fM(name)){
+				result.yh("ews:Recurrence_StartDate",result.nX(name));
+				// This uses the same trimming as the interval above, with the 21-character
+				// "_recurrence_startdate" suffix.
+				result.yh("ews:Recurrence_Duration",ItW.V(name, 4, name.Length-21));
+			}
+		}
+
+		//last parentfoldername
+		string parentFolderName=response.Q("parentfoldername");
+		if(!AL.fM(parentFolderName)){
+			response.yc("ews:ParentFolderName",parentFolderName);
+		}
+		
+    //add the processed row
+    e.Add(response);
+    }
+  }
+  
+  private bool useCalendarView=false;
+  private bool includeContent;//include content
+  private bool includesLastItemInRange;
+  private int totalItemsInView;
+  private int pageSize;
+  
+  private IKd context;
+  private static string calendarTables;
+  public static string[] v;//recurrence property types
+  private static string[] recurringValues;//recurrence property types values (when exchange tells us that a row is recurring, these are the actual types it can be
+  private static string[] recurringTypeElements;//complex type that we get type info from
+  private static string[] recurringMasterValues;//array of recurring master value (not required - stating the if the string matches anything in the list of an element assign another value)
+  
+  private static string recurrenceTypes;//recurrence type
+  private static string recurrenceDurations;//recurrence duration
+  private static string getItemOperation;//ewsgetitem
+  private static string getFolderOperation;//ewsgetfolder
+  private static string findItemOperation;//ewsfind
+  private static string findFolderOperation;//ewsfindfolder
+  
+  private static int maxPageSize;//page size
+  
+}
+}

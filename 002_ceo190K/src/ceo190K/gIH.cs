@@ -1,0 +1,85 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ceo190K{
+/// <summary>
+/// Updates an existing entity.
+/// </summary>
+internal class gIH:gIA, IW,HV{
+  private IKd context;
+
+  public void R(IKd connection){
+    context=connection;
+    B(context,true);
+		IrX referenceSchema=context.qJ();
+		referenceSchema.yh("query:table", base.c); 
+		referenceSchema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
+		
+    r.yh("url",context.nU("server"));
+    r.yh("foldername", base.c.ToLower());
+    r.yh("itemid",context.nU("ItemId"));
+    
+    string changeKey=U.j();//chanageKey
+    if(AL.fM(changeKey)){
+      // If no change key is supplied, one is looked up by ItemId, because the update request needs
+      // it.
+      changeKey=this.j(base.c,context.nU("ItemId"));
+    }
+    r.yh("itemchangekey",changeKey);
+    
+    string updates=U.m();
+    if(AL.fM(updates)){
+      throw new bA("ExchangeError","You must specify column(s) to update");
+    }
+    
+    string[] names=U.V().m(typeof(string));
+		string[] values=U.H().m(typeof(string));
+    
+    foreach(ColumnInfo column in djh.A()){//enumerate all column definitions
+      string columnName=column.GetColumnName();//the column name
+      int index=m(names,columnName);//the index of the column to be returned
+      // Read-only columns listed in P are never sent, so an update does not overwrite
+      // server-managed fields.
+      if(index>-1&&m(P,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
+	      string xpath=column.GetExtraInfo("other:XPath");
+	      if(!AL.fM(xpath)&&xpath.IndexOf('#')>-1){
+	 	      // The '#' markers are removed from the xpath, since an update writes one value and
+	 	      // not an indexed series.
+	 	      xpath=xpath.Replace("#","");
+	      }
+	      xpath=AL.fM(xpath)?gIA.N(base.c)+"/"+names[index]:xpath;
+		    r.yh("fieldotherxpath#",xpath);
+		    r.yh("fieldotherindex#",AL.tN(column.GetExtraInfo("other:FieldIndex"),""));
+		    r.yh("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
+        r.yh("fieldname#",names[index]);
+        r.yh("fieldvalue#",values[index]);
+      }
+    }
+    
+    e.Clear();
+    context.ci(new ggC(),r,this);
+  }
+  
+  public string c(){
+    ItP info=new ItP();
+    info.lq("<mirorel:info                     desc='Updates an entity in Exchange.'>");
+    info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
+    info.lq("<output name='*'              desc='Entities may be returned with many values.' />");
+    info.lq("</mirorel:info>");
+
+    string description=info.ToString();
+
+    return description;
+  }
+
+  public void Ut(IrX result){
+    if (!AL.fM(result.nX("ResponseCode"))) context.Ul(("ResponseCode"), result.nX("ResponseCode"));
+    if (!AL.fM(result.nX("MessageText"))) context.Ul(("MessageText"), result.nX("MessageText"));
+    if (!AL.fM(result.nX("ItemId"))) context.Ul(("ItemId"), result.nX("ItemId"));
+    if (!AL.fM(result.nX("ChangeKey"))) context.Ul(("ChangeKey"), result.nX("ChangeKey"));
+      // A successful call always reports one affected row, whatever the response codes say.
+      context.Ul(("@affectedrows"), ("1"));
+    context.qP();
+  }
+}
+}

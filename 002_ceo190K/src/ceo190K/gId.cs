@@ -1,0 +1,901 @@
+namespace ceo190K
+{
+	using EvdeFen.Sql;
+	using System;
+
+	internal class gId : md
+	{
+		private StatementType statementType;
+
+		private bool isLikeComparison;
+
+		private bool hasCalendarStart;
+
+		private bool hasCalendarEnd;
+
+		private bool skipUnsupported;
+
+		private bool hasImpersonationUser;
+
+		private EvdeFen.Sql.SqlStatement statement = null;
+
+		private CP cache = null;
+
+		private INb<string> fieldNames = new INb<string>();
+
+		private INb<string> fieldValues = new INb<string>();
+
+		public gId(EvdeFen.Sql.SqlStatement statement, CP cache, StatementType type, bool skipUnsupported)
+		{
+			this.statement = statement;
+			this.cache = cache;
+			this.statementType = type;
+			this.skipUnsupported = skipUnsupported;
+		}
+
+		public string o()
+		{
+			string text = "";
+			if (this.statement != null && this.statement.GetColumnNames() != null)
+			{
+				for (int i = 0; i < this.statement.GetColumnNames().Size(); i = i + 1)
+				{
+					text = text + this.statement.GetColumnNames().Get(i);
+					if (i != this.statement.GetColumnNames().Size() - 1)
+					{
+						text += ",";
+					}
+				}
+			}
+			return text;
+		}
+
+		public string G()
+		{
+			ItP tP = new ItP();
+			if ((this.statementType == StatementType.SELECT || this.statementType == StatementType.UPDATE || this.statementType == StatementType.DELETE) && this.statement.GetCriteria() != null)
+			{
+				this.BuildParentFolderIds(this.statement.GetCriteria(), tP, this.statement.GetColumns());
+			}
+			else if (this.statementType == StatementType.INSERT && this.statement.GetColumns() != null)
+			{
+				this.BuildParentFolderIds(null, tP, this.statement.GetColumns());
+			}
+			return tP.ToString();
+		}
+
+		public string p()
+		{
+			ItP tP = new ItP();
+			if (this.statement.GetColumns() != null)
+			{
+				this.BuildColumnValues(tP, this.statement.GetColumns(), this.fieldNames, this.fieldValues);
+			}
+			return tP.ToString();
+		}
+
+		public INb<string> K()
+		{
+			INb<string> iNb = new INb<string>();
+			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
+			{
+				while (sqlCollectionEnum.MoveNext())
+				{
+					SqlColumn sqlColumn = sqlCollectionEnum.Current;
+					if (!(sqlColumn is EvdeFen.Sql.SqlFormulaColumn))
+					{
+						string columnName = sqlColumn.GetColumnName();
+						ColumnInfo[] columnInfos = this.cache.A();
+						for (int i = 0; i < columnInfos.Length; i = i + 1)
+						{
+							ColumnInfo columnInfo = columnInfos[i];
+							if (ItW.I(columnName, columnInfo.GetColumnName()))
+							{
+								columnName = columnInfo.GetColumnName();
+								break;
+							}
+						}
+						if (!ItW.I(columnName, "parentfolderid"))
+						{
+							iNb.Add(columnName);
+						}
+					}
+				}
+			}
+			return iNb;
+		}
+
+		public INb<string> W()
+		{
+			INb<string> iNb = new INb<string>();
+			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
+			{
+				while (sqlCollectionEnum.MoveNext())
+				{
+					SqlColumn sqlColumn = sqlCollectionEnum.Current;
+					if (!(sqlColumn is EvdeFen.Sql.SqlFormulaColumn))
+					{
+						string text;
+						try
+						{
+							text = sqlColumn.GetValueExpr().Evaluate().GetOriginalValue().ToString();
+						}
+						catch (Exception)
+						{
+							throw new bA("BuildExchangeData", "The value can not be evaluated");
+						}
+						if (AL.fM(text))
+						{
+							text = " ";
+						}
+						iNb.Add(FormatValue(text, this.GetColumnDataType(sqlColumn)));
+					}
+				}
+			}
+			return iNb;
+		}
+
+		public string j()
+		{
+			string result;
+			if (this.statement.GetCriteria() == null)
+			{
+				result = "";
+			}
+			else
+			{
+				ItP tP = new ItP();
+				if (this.statementType == StatementType.UPDATE)
+				{
+					this.BuildChangeKey("ITEM", this.statement.GetCriteria(), tP);
+				}
+				else if (this.statementType == StatementType.DELETE)
+				{
+					this.BuildChangeKey("ITEM", this.statement.GetCriteria(), tP);
+				}
+				result = tP.ToString();
+			}
+			return result;
+		}
+
+		public string m()
+		{
+			ItP tP = new ItP();
+			if (this.statementType == StatementType.UPDATE && this.statement.GetColumns() != null)
+			{
+				this.BuildColumnValues(tP, this.statement.GetColumns(), this.fieldNames, this.fieldValues);
+			}
+			return tP.ToString();
+		}
+
+		public INb<string> V()
+		{
+			return this.fieldNames;
+		}
+
+		public INb<string> H()
+		{
+			return this.fieldValues;
+		}
+
+		public string u()
+		{
+			ItP tP = new ItP();
+			if (this.statement != null)
+			{
+				SqlSelectStatement sqlSelectStatement = (SqlSelectStatement)this.statement;
+				if (sqlSelectStatement.GetOrderBy() != null)
+				{
+					SqlCollection<SqlOrderSpec> orderBy = sqlSelectStatement.GetOrderBy();
+					if (orderBy.Size() > 0)
+					{
+						SqlOrderSpec sqlOrderSpec = orderBy.Get(0);
+						tP.lq("<m:SortOrder>");
+						string str = (sqlOrderSpec.GetOrder() == SqlOrderType.ASC) ? "Ascending" : "Descending";
+						tP.lq("<t:FieldOrder Order=\"" + str + "\">");
+						string resolvedColumnName = sqlOrderSpec.GetResolvedColumnName();
+						string text = "";
+						string text2 = "";
+						ColumnInfo[] columnInfos = this.cache.A();
+						for (int i = 0; i < columnInfos.Length; i = i + 1)
+						{
+							ColumnInfo columnInfo = columnInfos[i];
+							if (columnInfo.GetColumnName() != null && VVr.VH(columnInfo.GetColumnName(), resolvedColumnName))
+							{
+								text2 = columnInfo.GetExtraInfo("other:fieldURI");
+								text = columnInfo.GetExtraInfo("other:fieldindex");
+								break;
+							}
+						}
+						if (AL.fM(text))
+						{
+							tP.lq("<t:FieldURI FieldURI=\"" + text2 + "\" />");
+						}
+						else
+						{
+							tP.lq(string.Concat(new string[]
+							{
+								"<t:IndexedFieldURI FieldURI=\"",
+								text2,
+								"\" FieldIndex=\"",
+								text,
+								"\" />"
+							}));
+						}
+						tP.lq("</t:FieldOrder>");
+						tP.lq("</m:SortOrder>");
+					}
+				}
+			}
+			return tP.ToString();
+		}
+
+		public string Go()
+		{
+			string result;
+			if (this.statement == null || this.statement.GetCriteria() == null)
+			{
+				result = "";
+			}
+			else
+			{
+				ItP tP = new ItP();
+				if (this.statementType == StatementType.UPDATE)
+				{
+					this.BuildChangeKey("FOLDER", this.statement.GetCriteria(), tP);
+				}
+				else if (this.statementType == StatementType.DELETE)
+				{
+					this.BuildChangeKey("FOLDER", this.statement.GetCriteria(), tP);
+				}
+				result = tP.ToString();
+			}
+			return result;
+		}
+
+		public string B(IrX restriction)
+		{
+			ItP tP = new ItP();
+			this.hasCalendarStart = false;
+			this.hasCalendarEnd = false;
+			if (this.statement.GetCriteria() != null)
+			{
+				this.BuildRestriction(this.statement.GetCriteria(), tP, restriction);
+			}
+			return tP.ToString();
+		}
+
+		private void BuildColumnValues(ItP output, SqlCollection<SqlColumn> columns, INb<string> fieldNameSetter, INb<string> valueSetter)
+		{
+			string text = "";
+			string text2 = "";
+			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = columns.GetEnumerator())
+			{
+				while (sqlCollectionEnum.MoveNext())
+				{
+					SqlColumn sqlColumn = sqlCollectionEnum.Current;
+					if (!(sqlColumn is EvdeFen.Sql.SqlFormulaColumn))
+					{
+						string serverValue = sqlColumn.GetColumnName();
+						ColumnInfo[] columnInfos = this.cache.A();
+						for (int i = 0; i < columnInfos.Length; i = i + 1)
+						{
+							ColumnInfo columnInfo = columnInfos[i];
+							if (ItW.I(serverValue, columnInfo.GetColumnName()))
+							{
+								serverValue = columnInfo.GetColumnName();
+								fieldNameSetter.Add(serverValue);
+								break;
+							}
+						}
+						if (ItW.I(serverValue, "parentfolderid"))
+						{
+							continue;
+						}
+						string text3;
+						try
+						{
+							text3 = sqlColumn.GetValueExpr().Evaluate().GetOriginalValue().ToString();
+							if (sqlColumn.GetValueExpr().Evaluate().GetValueType() == SqlValueType.BOOLEAN || this.cache.r(serverValue).GetDataType() == 3)
+							{
+								text3 = (AL.tH(text3, false) ? "true" : "false");
+							}
+						}
+						catch (Exception)
+						{
+							throw new bA("BuildExchangeData", "The value can not be evaluated");
+						}
+						if (AL.fM(text3))
+						{
+							text3 = " ";
+						}
+						if (!text.Equals(""))
+						{
+							text += ",";
+						}
+						text += serverValue;
+						if (!text2.Equals(""))
+						{
+							text2 += ",";
+						}
+						string text4 = FormatValue(text3, this.GetColumnDataType(sqlColumn));
+						text2 += text4;
+						valueSetter.Add(text4);
+					}
+				}
+			}
+			output.lq(text);
+			output.lq("|");
+			output.lq(text2);
+		}
+
+		private bool BuildParentFolderIds(SqlExpression condition, ItP output, SqlCollection<SqlColumn> values)
+		{
+			bool result = false;
+			if (condition != null)
+			{
+				if (condition is SqlCondition)
+				{
+					SqlCondition sqlCondition = (SqlCondition)condition;
+					bool flag = this.BuildParentFolderIds(sqlCondition.GetLeft(), output, values);
+					bool flag2 = this.BuildParentFolderIds(sqlCondition.GetRight(), output, values);
+					ItP tP = null;
+					if (flag)
+					{
+						tP = output;
+					}
+					if (flag2)
+					{
+						tP = output;
+					}
+					if (tP != null)
+					{
+						result = true;
+					}
+				}
+				else if (condition is SqlCriteria)
+				{
+					SqlCriteria sqlCriteria = (SqlCriteria)condition;
+					ComparisonType @operator = sqlCriteria.GetOperator();
+					if (!this.IsSupportedOperator(@operator))
+					{
+						result = false;
+					}
+					else
+					{
+						Xu xu = new Xu();
+						Xu xu2 = new Xu();
+						if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+						{
+							result = false;
+						}
+						else
+						{
+							string a = xu.Ut();
+							string text = xu2.Ut();
+							if (!a.ToLower().Equals("parentfolderid") || @operator != ComparisonType.EQUAL)
+							{
+								result = false;
+							}
+							else
+							{
+								if (!AL.fM(output.ToString()))
+								{
+									output.lq(",");
+								}
+								output.lq(text);
+								result = true;
+							}
+						}
+					}
+				}
+			}
+			else
+			{
+				using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = values.GetEnumerator())
+				{
+					while (sqlCollectionEnum.MoveNext())
+					{
+						SqlColumn sqlColumn = sqlCollectionEnum.Current;
+						if (!(sqlColumn is EvdeFen.Sql.SqlFormulaColumn))
+						{
+							string text2;
+							try
+							{
+								text2 = sqlColumn.GetValueExpr().Evaluate().GetOriginalValue().ToString();
+							}
+							catch (Exception)
+							{
+								throw new bA("BuildExchangeData", "The value can not be evaluated");
+							}
+							if (sqlColumn.GetColumnName().ToLower().Equals("parentfolderid"))
+							{
+								if (!AL.fM(output.ToString()))
+								{
+									output.lq(",");
+								}
+								output.lq(text2);
+								result = true;
+								break;
+							}
+						}
+					}
+				}
+			}
+			return result;
+		}
+
+		private bool BuildRestriction(SqlExpression condition, ItP output, IrX restriction)
+		{
+			bool result = false;
+			if (condition is SqlCondition)
+			{
+				SqlCondition sqlCondition = (SqlCondition)condition;
+				ItP tP = new ItP();
+				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, restriction);
+				ItP tP2 = new ItP();
+				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, restriction);
+				if (flag && flag2)
+				{
+					SqlLogicalOperator logicOp = sqlCondition.GetLogicOp();
+					if (logicOp != SqlLogicalOperator.And)
+					{
+						if (logicOp == SqlLogicalOperator.Or)
+						{
+							output.lq("<t:Or>");
+						}
+					}
+					else
+					{
+						output.lq("<t:And>");
+					}
+					output.lq(tP.ToString());
+					output.lq(tP2.ToString());
+					SqlLogicalOperator logicOp2 = sqlCondition.GetLogicOp();
+					if (logicOp2 != SqlLogicalOperator.And)
+					{
+						if (logicOp2 == SqlLogicalOperator.Or)
+						{
+							output.lq("</t:Or>");
+						}
+					}
+					else
+					{
+						output.lq("</t:And>");
+					}
+					result = true;
+				}
+				else
+				{
+					ItP tP3 = null;
+					if (flag)
+					{
+						tP3 = tP;
+					}
+					if (flag2)
+					{
+						tP3 = tP2;
+					}
+					if (tP3 != null)
+					{
+						output.lq(tP3.ToString());
+						result = true;
+					}
+				}
+			}
+			else
+			{
+				SqlCriteria sqlCriteria;
+				if (condition is SqlConditionNot)
+				{
+					sqlCriteria = (SqlCriteria)((SqlConditionNot)condition).GetCondition();
+				}
+				else
+				{
+					sqlCriteria = (SqlCriteria)condition;
+				}
+				ComparisonType @operator = sqlCriteria.GetOperator();
+				if (!this.IsSupportedOperator(@operator))
+				{
+					result = false;
+				}
+				else
+				{
+					Xu xu = new Xu();
+					Xu xu2 = new Xu();
+					if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					{
+						result = false;
+					}
+					else
+					{
+						string text = xu.Ut();
+						string value = xu2.Ut();
+						this.isLikeComparison = false;
+						string text2 = this.GetOperatorName(@operator);
+						if (text2.Equals("EXEC MODEL"))
+						{
+							result = false;
+						}
+						else
+						{
+							text = text.ToLower();
+							if (text.Equals("impersonationuser"))
+							{
+								if (this.hasImpersonationUser)
+								{
+									throw new bA("", "Only one impersonation user can be set.");
+								}
+								this.hasImpersonationUser = true;
+								result = false;
+							}
+							else if (text.Equals("parentfolderid"))
+							{
+								result = false;
+							}
+							else
+							{
+								if (this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
+								{
+									if (text.Equals("start"))
+									{
+										this.hasCalendarStart = true;
+										restriction.yh("UseCalendarView", "true");
+										restriction.yh("CalendarStartValue", value);
+									}
+									else if (text.Equals("end"))
+									{
+										this.hasCalendarEnd = true;
+										restriction.yh("UseCalendarView", "true");
+										restriction.yh("CalendarEndValue", value);
+									}
+								}
+								if (this.hasCalendarStart && this.hasCalendarEnd)
+								{
+									result = false;
+								}
+								else
+								{
+									for (int i = 0; i < gIC.v.Length; i = i + 1)
+									{
+										if (gIC.v[i].ToLower().Equals(text))
+										{
+											result = false;
+											return result;
+										}
+									}
+									string text3 = "";
+									string text4 = "";
+									string text5 = "";
+									ColumnInfo[] columnInfos = this.cache.A();
+									for (int j = 0; j < columnInfos.Length; j = j + 1)
+									{
+										ColumnInfo columnInfo = columnInfos[j];
+										if (columnInfo.GetColumnName() != null && VVr.VH(columnInfo.GetColumnName(), text))
+										{
+											text3 = gIA.G(columnInfo);
+											text3 = text3.ToLower();
+											text4 = columnInfo.GetExtraInfo("other:fieldURI");
+											text5 = columnInfo.GetExtraInfo("other:fieldIndex");
+											break;
+										}
+									}
+									if (!AL.fM(text4) && !text3.Equals("") && !text3.Equals("aggregate"))
+									{
+										value = FormatValue(value, text3);
+										if (this.isLikeComparison)
+										{
+											if (text2.ToUpper().Equals("LIKE"))
+											{
+												text2 = "Contains";
+												string text6 = "";
+												string text7 = "Exact";
+												if (value.StartsWith("%") && ItW.V(value, 1).EndsWith("%"))
+												{
+													text6 = "Substring";
+													value = ItW.V(value, 1, value.Length - 1);
+												}
+												else if (value.EndsWith("%"))
+												{
+													text6 = "Prefixed";
+													value = ItW.V(value, 0, value.Length - 1);
+												}
+												else if (value.StartsWith("%"))
+												{
+													if (this.skipUnsupported)
+													{
+														result = false;
+														return result;
+													}
+													throw new bA("Exchange Error", AL.mb("Unsupported comparison: {0}", new string[]
+													{
+														value
+													}));
+												}
+												else
+												{
+													if (!value.EndsWith("%") && !value.StartsWith("%"))
+													{
+														text6 = "FullString";
+													}
+												}
+												if (condition is SqlConditionNot)
+												{
+													output.lq("<t:Not>");
+												}
+												output.lq(string.Concat(new string[]
+												{
+													"<t:",
+													text2,
+													" ContainmentMode=\"",
+													text6,
+													"\" ContainmentComparison=\"",
+													text7,
+													"\" >"
+												}));
+												if (AL.fM(text5))
+												{
+													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+												}
+												else
+												{
+													output.lq(string.Concat(new string[]
+													{
+														"<t:IndexedFieldURI FieldURI=\"",
+														text4,
+														"\" FieldIndex=\"",
+														text5,
+														"\" />"
+													}));
+												}
+												output.lq("<t:Constant Value=\"" + AL.fl(value) + "\" />");
+												output.lq("</t:" + text2 + ">");
+											}
+										}
+										else
+										{
+											if (condition is SqlConditionNot)
+											{
+												output.lq("<t:Not>");
+											}
+											if (text2.Equals("IN"))
+											{
+												output.lq(this.BuildInRestriction(text, value, text5, text4));
+											}
+											else
+											{
+												output.lq("<t:" + text2 + ">");
+												if (AL.fM(text5))
+												{
+													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+												}
+												else
+												{
+													output.lq(string.Concat(new string[]
+													{
+														"<t:IndexedFieldURI FieldURI=\"",
+														text4,
+														"\" FieldIndex=\"",
+														text5,
+														"\" />"
+													}));
+												}
+												output.lq("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(value) + "\" /></t:FieldURIOrConstant>");
+												output.lq("</t:" + text2 + ">");
+											}
+										}
+										if (condition is SqlConditionNot)
+										{
+											output.lq("</t:Not>");
+										}
+										result = true;
+									}
+									else
+									{
+										result = false;
+									}
+								}
+							}
+						}
+					}
+				}
+			}
+			return result;
+		}
+
+		private bool BuildChangeKey(string kind, SqlExpression condition, ItP output)
+		{
+			bool result = false;
+			string a = kind.Equals("ITEM") ? "itemchangekey" : "folderchangekey";
+			if (condition is SqlCondition)
+			{
+				SqlCondition sqlCondition = (SqlCondition)condition;
+				bool flag = this.BuildChangeKey(kind, sqlCondition.GetLeft(), output);
+				bool flag2 = this.BuildChangeKey(kind, sqlCondition.GetRight(), output);
+				ItP tP = null;
+				if (flag)
+				{
+					tP = output;
+				}
+				if (flag2)
+				{
+					tP = output;
+				}
+				if (tP != null)
+				{
+					result = true;
+				}
+			}
+			else
+			{
+				SqlCriteria sqlCriteria = (SqlCriteria)condition;
+				ComparisonType @operator = sqlCriteria.GetOperator();
+				if (!this.IsSupportedOperator(@operator))
+				{
+					result = false;
+				}
+				else
+				{
+					Xu xu = new Xu();
+					Xu xu2 = new Xu();
+					if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					{
+						result = false;
+					}
+					else
+					{
+						string text = xu.Ut();
+						string value = xu2.Ut();
+						this.isLikeComparison = false;
+						if (!text.ToLower().Equals(a) || @operator != ComparisonType.EQUAL)
+						{
+							result = false;
+						}
+						else
+						{
+							output.lq(value);
+							result = true;
+						}
+					}
+				}
+			}
+			return result;
+		}
+
+		private string BuildInRestriction(string columnName, string values, string fieldIndex, string fieldUri)
+		{
+			string text = "";
+			if (!columnName.Equals("itemid"))
+			{
+				string[] array = AL.OR(values, true, "||");
+				for (int i = 0; i < array.Length; i = i + 1)
+				{
+					if (i < array.Length - 1)
+					{
+						text += "<t:Or>";
+					}
+					text += "<t:IsEqualTo>";
+					if (AL.fM(fieldIndex))
+					{
+						text = text + "<t:FieldURI FieldURI=\"" + fieldUri + "\" />";
+					}
+					else
+					{
+						string text2 = text;
+						text = string.Concat(new string[]
+						{
+							text2,
+							"<t:IndexedFieldURI FieldURI=\"",
+							fieldUri,
+							"\" FieldIndex=\"",
+							fieldIndex,
+							"\" />"
+						});
+					}
+					text = text + "<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(array[i]) + "\" /></t:FieldURIOrConstant>";
+					text += "</t:IsEqualTo>";
+				}
+				for (int j = 0; j < array.Length - 1; j = j + 1)
+				{
+					text += "</t:Or>";
+				}
+			}
+			return text;
+		}
+
+		private string GetColumnDataType(SqlColumn column)
+		{
+			string result = "";
+			ColumnInfo columnInfo = ms.A(column.GetColumnName(), this.cache);
+			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
+			if (AL.fM(result))
+			{
+				result = gIA.G(columnInfo);
+			}
+			return result.ToLower();
+		}
+
+		private static string FormatValue(string value, string dataType)
+		{
+			if (dataType.Equals("edm.datetime"))
+			{
+				value = AI.p(value, false, true).yj("yyyy-MM-dd'T'HH:mm:ssZ");
+			}
+			else if (dataType.Equals("edm.time"))
+			{
+				value = AI.p(value, false, true).yj("");
+			}
+			return value;
+		}
+
+		private bool IsSupportedOperator(ComparisonType comparison)
+		{
+			switch (comparison)
+			{
+				case ComparisonType.BIGGER:
+				case ComparisonType.LIKE:
+				case ComparisonType.IN:
+				case ComparisonType.NOT_IN:
+				case ComparisonType.SMALLER:
+				case ComparisonType.BIGGER_EQUAL:
+				case ComparisonType.IS_NOT:
+				case ComparisonType.SMALLER_EQUAL:
+				case ComparisonType.EQUAL:
+				case ComparisonType.NOT_EQUAL:
+					return true;
+				default:
+					return false;
+			}
+		}
+
+		private string GetOperatorName(ComparisonType comparison)
+		{
+			string result;
+			if (comparison == ComparisonType.EQUAL)
+			{
+				result = "IsEqualTo";
+			}
+			else if (comparison == ComparisonType.NOT_EQUAL)
+			{
+				result = "IsNotEqualTo";
+			}
+			else if (comparison == ComparisonType.SMALLER)
+			{
+				result = "IsLessThan";
+			}
+			else if (comparison == ComparisonType.SMALLER_EQUAL)
+			{
+				result = "IsLessThanOrEqualTo";
+			}
+			else if (comparison == ComparisonType.BIGGER)
+			{
+				result = "IsGreaterThan";
+			}
+			else if (comparison == ComparisonType.BIGGER_EQUAL)
+			{
+				result = "IsGreaterThanOrEqualTo";
+			}
+			else if (comparison == ComparisonType.IN)
+			{
+				result = "IN";
+			}
+			else if (comparison == ComparisonType.LIKE)
+			{
+				this.isLikeComparison = true;
+				result = "LIKE";
+			}
+			else if (this.skipUnsupported)
+			{
+				result = "EXEC MODEL";
+			}
+			else
+			{
+				string text = "Unsupported operator in filter criteria: [" + comparison.ToString() + "]";
+				string text2 = "ExchangeQueryItem";
+				throw new bA(text2, text);
+			}
+			return result;
+		}
+
+	}
+}

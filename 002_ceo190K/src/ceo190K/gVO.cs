@@ -1,0 +1,51 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    /// <summary>
+    /// Tests the connection to Microsoft Graph.
+    /// </summary>
+    internal class gVO : VjN, IW
+    {
+        /// <summary>
+        /// Authenticates and sends a test request to Microsoft Graph.
+        /// </summary>
+        public void R(IKd connectionProperties)
+        {
+            base.L(connectionProperties);
+            this.dde = "4.0";
+            gIF.I(this.w);
+
+            String uri = "https://graph.microsoft.com/v1.0/me";
+            if (gIK.r(this.ddd))
+            {
+                uri = "https://graph.microsoft.com/v1.0/users?$top=1";
+            }
+
+            Ij r1 = new Ij(this.w);
+            IN pingD = new IN(r1);
+            r1.u("application/json");
+            r1.xS("Bearer " + this.w.nX("oauthaccesstoken"));
+            r1.xi("application/json");
+            r1.lM(uri);
+            try
+            {
+                pingD.y();
+            }
+            finally
+            {
+                pingD.r();
+            }
+        }
+
+        public String c()
+        {
+            String psXV = null;
+
+            return psXV;
+        }
+    }
+}

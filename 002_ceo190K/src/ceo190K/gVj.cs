@@ -1,0 +1,102 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using Sql = EvdeFen.Sql;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    internal class gVj
+    {
+        /// <summary>
+        /// Returns the DataAccess wrapper for the connection.
+        /// </summary>
+        public static Sql.IDataAccess m(Sql.IDataConnection connection, Sql.DataAccessOptions opts)
+        {
+            if (opts.Equals(Sql.DataAccessOptions.EnhancedQuery))
+            {
+                Sql.IDataAccess qp = new OH(connection, null);
+                Sql.IDataAccess sq = new OP(connection, qp);
+                Sql.IDataAccess dt = new HA(connection, sq);
+                Sql.IDataAccess ignsa = new IPE(connection, dt);
+                Sql.IDataAccess svc = new YV(connection, ignsa);
+                if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
+                {
+                    Sql.IDataAccess cs = new gVC(connection, svc);
+                    return cs;
+                }
+                return svc;
+            }
+
+            Sql.IDataAccess qpE = new OH(connection, null);
+            Sql.IDataAccess sqE = new OP(connection, qpE);
+            Sql.IDataAccess faE = sqE;
+            if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
+            {
+                Sql.IDataAccess dt = new HA(connection, sqE);
+                faE = dt;
+            }
+            Sql.IDataAccess scsaE = new YV(connection, faE);
+
+            return scsaE;
+        }
+
+        /* Stored Procedures */
+        public static INq<string, Type> I = new INq<string, Type>();
+        public static INq<string, Type> C = null;
+        public static Sql.DbOptionBuilder G = new Sql.DbOptionBuilder();
+        static gVj()
+        {
+            /// Setup the DB options
+            u(G);
+
+            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(gIC));
+            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(gIs));
+            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(gIH));
+            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(gIW));
+
+            I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(gIm));
+            I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(gIN));
+            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(gIX));
+
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(gIj));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(gIt));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(gIz));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(gIO));
+
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(gVW));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(gVu));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(gVd));
+
+            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(gVb));
+            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(gVs));
+            I.tk("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(gVV));
+
+            I.tk("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
+            I.tk("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(gIL));
+            I.tk("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(gIr));
+            I.tk("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(gIq));
+            I.tk("MELMETRO.OUTLOOKADOOPS.FORWARDMAIL", typeof(gVE));
+            I.tk("MELMETRO.OUTLOOKADOOPS.MOVEMAIL", typeof(gVN));
+            I.tk("MELMETRO.OUTLOOKADOOPS.REPLYTOMESSAGE", typeof(gVK));
+            I.tk("MELMETRO.OUTLOOKADOOPS.RESPONDTOEVENT", typeof(gVF));
+            I.tk("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(gVr));
+            I.tk("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(gVq));
+            I.tk("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(gVO));
+        }
+
+        /// <summary>
+        /// Sets up the options for rows and tables for the package. 
+        /// </summary>
+        public static void u(Sql.DbOptionBuilder optionsbldr)
+        {
+            optionsbldr.Config(Sql.DbOptions.UseNewResultSetPolicy, true);
+            optionsbldr.Config(Sql.DbOptions.CatalogViewsToShow, new String[] { "Tables", "Views", "Columns" });
+            optionsbldr.Config(Sql.DbOptions.AllowMultipleSchemas, true);
+            optionsbldr.Config(Sql.DbOptions.HasEmbeddedOAuthToken, true);
+            optionsbldr.Config(Sql.DbOptions.UseOAuth, "*");
+
+            optionsbldr.Config(Sql.DbOptions.ProviderOptionsExtensionClass, typeof(gVt));
+        }
+    }
+}

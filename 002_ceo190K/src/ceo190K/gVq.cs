@@ -1,0 +1,46 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    /// <summary>
+    /// Snoozes the reminder of an event through Microsoft Graph.
+    /// </summary>
+    internal class gVq : gIY
+    {
+        /// <summary>
+        /// Builds the request for the SnoozeEventReminder method.
+        /// </summary>
+        public override void gs()
+        {
+            String x = w.nX("url");
+            /// Build the request for the SnoozeEventReminder method
+            String EventId = w.nX("EventId");
+            if (AL.fM(EventId))
+            {
+                Object[] args;
+                
+                args = new Object[] { "EventId" };
+                throw gVX.K("500", "Column {0} is required", args);
+            }
+
+            String localTime = w.nX("dateTime");
+            String timeZone = w.nX("timeZone");
+            if (AL.fM(localTime) || AL.fM(timeZone))
+            {
+                Object[] args;
+                
+                args = new Object[] { "DateTime and TimeZone" };
+                throw gVX.K("500", "Columns {0} are required", args);
+            }
+            AI prompt = AI.j(localTime);
+            localTime = prompt.yj("");
+            String content = "{ \n \"newReminderTime\": { \n \"dateTime\": \" " + localTime + "\", \n \"timeZone\": \"" + timeZone + "\" \n }\n}";
+
+            this.g = x + O + "events/" + EventId + "/snoozeReminder";
+            this.M = content;
+        }
+    }
+}

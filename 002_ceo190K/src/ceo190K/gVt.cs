@@ -1,0 +1,44 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using Sql = EvdeFen.Sql;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+
+    internal class gVt : rt
+    {
+        public override void Initialize()
+        {
+            Sql.DbOptionBuilder optionsbldr = new Sql.DbOptionBuilder();
+            optionsbldr.Copy(gVj.G);
+            /// You can override any options here you want. 
+            optionsbldr.Config(Sql.DbOptions.NormalizationOptions, Sql.NormalizationOption.AddToDefaultNormalizations("-CriteriaWithSubQuery"));
+            optionsbldr.Config(Sql.DbOptions.DateTimeFormats, new String[] { "yyyy-MM-dd'T'HH:mm:sszzz", "dd/MM/yyyy hh:mmaa", "yyyy-MM-ddZZZZ" });
+            /// authentication properties for X* type authentication
+            optionsbldr.Config(Sql.DbOptions.XAuthProperties, "User,Password");
+            optionsbldr.Config(Sql.DbOptions.RequiredProperties, new String[] { "ImpersonationUser", "ImpersonationType", "SendMeetingInvitations", "ParentFolderName" });
+            optionsbldr.Config(Sql.DbOptions.QuerySlicer, new gIP());
+            optionsbldr.Config(Sql.DbOptions.SensitiveProperties, new String[] { "User", "Server" });
+            this.j("ews", optionsbldr);
+            Sql.DbOptionBuilder optionsbldr1 = new Sql.DbOptionBuilder();
+            gVj.u(optionsbldr1);
+            optionsbldr1.Config(Sql.DbOptions.DateTimeFormats, new String[] { "yyyy-MM-dd'T'HH:mm:ss.fffzzz" });
+            optionsbldr1.Config(Sql.DbOptions.NormalizationOptions, Sql.NormalizationOption.DEFAULT_NORMALIZATIONS);
+
+            optionsbldr1.Config(Sql.DbOptions.SQLCapabilityCriteria, YP.Q);
+            optionsbldr1.Config(Sql.DbOptions.QueryEvaluation, typeof(gVH));
+            optionsbldr1.Config(Sql.DbOptions.SensitiveProperties, new String[] { "Tenant" });
+            optionsbldr1.Config(Sql.DbOptions.QuerySlicer, new gVL());
+            optionsbldr1.Config(Sql.DbOptions.RequiredProperties, new String[] { "UserId", "GroupId", "Filter", "QueryOptions", "InlineColumns", "InlineData", "DirectUrl" });
+            this.j("msgraph", optionsbldr1);
+        }
+
+        protected internal override String yq()
+        {
+            String se = AL.tN(GetConnection().GetConnectionProperty("schema"), "ews").ToLower();
+            return se;
+        }
+    }
+}

@@ -1,0 +1,372 @@
+using ce22104;
+using ceI199;
+using ceo190K;
+using System;
+
+namespace ceo190K
+{
+   /// <summary>
+   /// Builds a GetItem request from the box inputs, sends it, and writes the returned item fields
+   /// as rows. Attendee tables and Calendar or Tasks folders take separate paths after the response
+   /// arrives.
+   /// </summary>
+   internal class ggW : gVz, IW
+   {
+      public void R(IKd mirorelBox)
+      {
+         O = mirorelBox;
+         gg writer = new gg(O);
+
+         IOj fieldXPathsByXPath = new IOj();
+
+         H();
+
+         string includeMimeContent = "";
+         string bodyType = "";
+         string isFilterHtmlContent = "";
+         string is2010 = "";
+         string impersonationTag = "";
+         string ItemId = "";
+         string AdditionalProperties = "";
+         bool notCalendarErrorr = false;
+
+         // When AL.x() holds, the box is passed to AL.mz first and the connection is told to use
+         // the platform HTTP client, before any request is built.
+         if (AL.x())
+         {
+            AL.mz(O, null);
+            m.xT("UsePlatformHTTPClient=true");
+         }
+
+         string foldername = O.nU("foldername");
+         string myitemshape = "IdOnly";
+         // An empty includemimecontent input falls back to "true", so MIME content is requested
+         // unless the caller asks otherwise.
+         includeMimeContent = (!AL.fM(O.nU("includemimecontent")))
+                     ? O.nU("includemimecontent")
+                     : "true";
+         bodyType = AL.tN(O.nU("bodytype"), "Best");
+         isFilterHtmlContent = "true";
+         is2010 = "true";
+         // Exchange_Online is not sent as a version string of its own; it is mapped to
+         // Exchange2013_SP1 for the RequestServerVersion header.
+         string platform = ((O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform"));
+         impersonationTag = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+
+         string Id = O.nU("itemid");
+
+         // The item id input may be a list such as "('a','b')"; getIds turns it into one ItemId
+         // element per entry.
+         ItemId = getIds(Id);
+
+         //check if table is calendar_optionalattendees OR calendar_requiredattendees
+         notCalendarErrorr = AL.tS(O.nU("tablename"), "calendar_optionalattendees") || AL.tS(O.nU("tablename"), "calendar_requiredattendees");
+         // For ordinary tables the extra properties come from Q and are wrapped in an
+         // AdditionalProperties element only when Q returns something, so an empty result leaves
+         // the shape without that element.
+         if (notCalendarErrorr == false)
+         {
+
+            AdditionalProperties = Q(O);
+
+            if (!AL.fM(AdditionalProperties))
+            {
+               AdditionalProperties = AL.mb(@"        <t:AdditionalProperties>
+{0}        </t:AdditionalProperties>
+", new string[] { AdditionalProperties });
+            }
+
+         }
+         else
+         {
+            // Any table name containing "iona" is taken as the optional attendees table; every
+            // other attendee table is treated as required attendees.
+            string tableName = ((O.nU("tablename").Contains("iona")) ? "OptionalAttendees" : "RequiredAttendees");
+
+            AdditionalProperties = @"        <t:AdditionalProperties>
+          <t:FieldURI FieldURI=""item:ItemId"" />
+          <t:FieldURI FieldURI=""calendar:" + tableName + @""" />
+        </t:AdditionalProperties>
+";
+         }
+
+         IN var_IN = new IN(m);
+
+         // Any platform string containing "2007" takes the shorter request below, because that
+         // version rejects FilterHtmlContent and ConvertHtmlCodePageToUTF8.
+         if (!(platform.Contains("2007")))
+         {
+
+            var_IN.r(AL.mb(
+@"<?xml version=""1.0"" encoding=""utf-8""?>
+<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
+               xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
+               xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
+               xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">
+  <soap:Header>
+    <t:RequestServerVersion Version=""{0}"" />
+{8}  </soap:Header>
+  <soap:Body>
+    <m:GetItem>
+      <m:ItemShape>
+        <t:BaseShape>{1}</t:BaseShape>
+        <t:IncludeMimeContent>{2}</t:IncludeMimeContent>
+        <t:BodyType>{3}</t:BodyType>
+        <t:FilterHtmlContent>{4}</t:FilterHtmlContent>
+        <t:ConvertHtmlCodePageToUTF8>{5}</t:ConvertHtmlCodePageToUTF8>
+{6}      </m:ItemShape>
+      <m:ItemIds>
+{7}      </m:ItemIds>
+    </m:GetItem>
+  </soap:Body>
+</soap:Envelope>",new string[] { platform, myitemshape, includeMimeContent, bodyType, isFilterHtmlContent, is2010, AdditionalProperties, ItemId,impersonationTag }));
+         }
+         else
+         {
+            // Exchange 2007 does not support FilterHtmlContent and ConvertHtmlCodePageToUTF8
+            var_IN.r(AL.mb(
+@"<?xml version=""1.0"" encoding=""utf-8""?>
+<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
+               xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
+               xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
+               xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">
+  <soap:Header>
+    <t:RequestServerVersion Version=""{0}"" />
+{6}  </soap:Header>
+  <soap:Body>
+    <m:GetItem>
+      <m:ItemShape>
+        <t:BaseShape>{1}</t:BaseShape>
+        <t:IncludeMimeContent>{2}</t:IncludeMimeContent>
+        <t:BodyType>{3}</t:BodyType>
+{4}      </m:ItemShape>
+      <m:ItemIds>
+{5}      </m:ItemIds>
+    </m:GetItem>
+  </soap:Body>
+</soap:Envelope>", new string[] { platform, myitemshape, includeMimeContent, bodyType, AdditionalProperties, ItemId, impersonationTag }));
+         }
+
+
+         string fullResponse = "";
+
+         try
+         {
+            // The response is fetched before the request text is checked, so a request without
+            // "xml" in it has already been sent when the 500 error is thrown.
+            fullResponse = new Ir().m(var_IN);
+
+            string requestString = var_IN.M();
+            if (requestString.ToLower().Contains("xml"))
+            {
+               writer.V(requestString);
+            }
+            else
+            {
+               throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+            }
+
+            // For the attendee lookup the raw response is handed back to the caller in the
+            // "response" attribute, and no rows are parsed here.
+            if (AL.tH(O.nU("isAttendeesTable"), false))
+            {
+               O.Ul("response", fullResponse);
+
+               O.qP();
+
+               return;
+
+            }
+            if (AL.tS(foldername, "Calendar") || AL.tS(foldername, "Tasks"))
+            {
+               p(O, foldername, fullResponse);
+            }
+
+            // 2007, 2010, and 2013
+            if (!(fullResponse.IndexOf("NoError") >= 0))
+            {
+               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
+               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
+               writer.o("");
+               writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
+               writer.m(fullResponse);
+               INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+               throw new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+
+            }
+            int fieldnameCount = O.ni("fieldname");
+            // A fresh map and writer are made here so the error-path mappings above do not leak
+            // into the row output.
+            fieldXPathsByXPath = new IOj();
+
+            IOj fieldXPathsByAggregateName = new IOj();
+            IOj fieldXPathsByMimeContent= new IOj();
+
+            INb<string> inbox = new INb<string>();
+
+            writer = new gg(O);
+            int charCount = 0;
+
+            for (int f_count = 0; f_count < fieldnameCount; f_count = f_count + 1)
+            {
+                string fieldName = O.Un("fieldname", f_count);
+                string fieldKey = O.Un("fieldindex", f_count);
+                string fieldOtherXPath = "";
+
+                // Field names whose last character passes AL.QJ are emitted only when the response
+                // holds a matching Entry Key. Each match gets the next positional index, so with
+                // two matching fields the xpaths end in "[0]" and then "[1]".
+                if (AL.QJ(ItW.V(fieldName, fieldName.Length - 1)))
+                {
+                  if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
+                  {
+                     fieldOtherXPath = AL.mA(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
+                     charCount++;
+                  }
+                  else
+                  {
+                     continue;
+                  }
+                }
+                else
+                {
+                  if (!(O.Un("fieldotherxpath", f_count).Contains("{key}")))
+                  {
+                     fieldOtherXPath = O.Un("fieldotherxpath", f_count).Replace("{key}", (""));
+                  }
+                  else
+                  {
+                     int u = 0;
+
+                     // Keyed fields share one index per distinct key. The first new key gets index
+                     // 0 and the next new key index 1, and a repeated key reuses its first index.
+                     // Keys absent from the response are skipped.
+                     if (fullResponse.Contains("Entry Key=\"" + fieldKey + "\""))
+                     {
+                        if (inbox.Contains(fieldKey))
+                        {
+                           u = inbox.IndexOf(fieldKey);
+                        }
+                        else
+                        {
+                           u = inbox.f();
+                           inbox.Add(fieldKey);
+
+                        }
+                     }
+                     else
+                     {
+                        continue;
+                     }
+                     fieldOtherXPath =
+                        O.Un("fieldotherxpath", f_count).Replace("{key}", ("[" + u + "]"));
+                  }
+               }
+
+
+
+                // Fields with "_Aggregate" in their name go to a separate aggregate map with that
+                // marker removed from the xpath, and are left out of the plain field map.
+                if (fieldName.IndexOf("_Aggregate") > -1)
+                {
+                    fieldOtherXPath = fieldOtherXPath.Replace("_Aggregate", "");
+                    fieldXPathsByAggregateName.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    continue;
+                }
+
+                // A "#" in the xpath marks a field to be read from the MIME content map. The
+                // marker is removed before the path is registered.
+                if (fieldOtherXPath.IndexOf("#") > -1)
+                {
+                    fieldOtherXPath = fieldOtherXPath.Replace("#", "");
+                    fieldXPathsByMimeContent.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    continue;
+                }
+
+             fieldXPathsByXPath.j(
+                "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" +
+                fieldOtherXPath, "ews:" + fieldName);
+
+         }
+
+            // The MIME and aggregate maps must be handed to the writer before P and m parse the
+            // response; otherwise those fields are not extracted.
+            writer.E(fieldXPathsByMimeContent);
+            writer.A(true);
+            writer.S(fieldXPathsByAggregateName);
+            writer.I(true);
+
+
+            if ( !AL.fM(O.nU("subrepeatelement")))
+            {
+               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.nU("subrepeatelement"));
+            }
+
+            writer.P(
+             fieldXPathsByXPath,
+             "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" +
+                this.A(foldername), false);
+
+            writer.m(fullResponse);
+
+            writer.I();
+         }
+         catch (Exception e) 
+         {
+            // A SOAP fault body replaces the caught exception with an ExchangeError built from
+            // faultcode and faultstring. Any exception is then wrapped in Ab.
+            if ( !AL.fM(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
+            {
+               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               writer.o("");
+               writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
+               writer.m(fullResponse);
+               INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+               e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+            }
+            throw new Ab(e);
+         }
+         finally 
+         {
+            // The request object is reset on every exit, including when an error is thrown.
+            var_IN.r();
+         }
+      }
+      /// <summary>
+      /// Strips parentheses and single quotes, splits on commas, and emits one ItemId line per
+      /// entry. An empty input returns an empty string.
+      /// </summary>
+      private string getIds(string Id)
+      {
+         string Result = "";
+         if (!AL.fM(Id))
+         {
+            string[] ItemIds = AL.OE(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
+
+            for (int i = 0; i < ItemIds.Length; i++)
+            {
+               Result+= AL.mb(@"        <t:ItemId Id=""{0}"" />
+", new string[] { ItemIds[i] });
+
+            }
+         }
+         return Result;
+
+      }
+      public string c()
+      {
+         string a = r();
+
+         return a;
+      }
+
+      protected internal virtual string r()
+      {
+         string a = "";
+
+         return a;
+      }
+
+   }
+}

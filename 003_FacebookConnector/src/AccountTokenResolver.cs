@@ -1,0 +1,138 @@
+using System;
+using EvdeFen.Sql;
+
+namespace FacebookConnector
+{
+    internal class AccountTokenResolver : oH
+    {
+        private long cacheExpiry = 0;
+        private CountingMap<string, string> tokensByUserName = new CountingMap<string, string>();
+        private CountingMap<string, string> tokensById = new CountingMap<string, string>();
+
+        public AccountTokenResolver()
+        {
+
+        }
+
+        public void ResolveAccessToken(IRequestContext model, IParameterBag folderInfo)
+        {
+            LoadAccounts(model, folderInfo);
+
+            string target = folderInfo.wf("target");
+
+            if(Strings.vN(target))
+            {
+                target = folderInfo.wf("id");
+            }
+
+            if(!Strings.vN(target))
+            {
+                if (tokensByUserName.ContainsKey(target.ToLower()))
+                {
+                    folderInfo.hQ("AccessToken", tokensByUserName.H(target.ToLower()));
+                }
+                else
+                {
+                    if(target.IndexOf('_') > -1)
+                    {
+                        target = StringHelper.u(target, 0, target.IndexOf('_'));
+                    }
+
+                    if(tokensById.ContainsKey(target))
+                    {
+                        folderInfo.hQ("AccessToken", tokensById.H(target));
+                    }
+                }
+
+            }
+        }
+        
+        private void LoadAccounts(IRequestContext model, IParameterBag metadataFolderInfo)
+        {
+            if (!GetCacheState(cacheExpiry).Equals("old"))
+            {
+                return;
+            }
+
+            string relationType = metadataFolderInfo.wf("RelationType");
+            string target = metadataFolderInfo.wf("Target");
+            string url = metadataFolderInfo.wf("URL");
+            string fields = metadataFolderInfo.wf("Fields");
+            string limit = metadataFolderInfo.wf("Limit");
+
+            metadataFolderInfo.hQ("Fields", "username,id,access_token");
+            metadataFolderInfo.hQ("RelationType", "accounts");
+            metadataFolderInfo.hQ("Target", "me");
+            metadataFolderInfo.hQ("Limit", "50");
+            cacheExpiry = (long)TimeSpan.FromTicks(DateTime.UtcNow.AddHours(1.0).Ticks - new DateTime(1970, 1, 1).Ticks).TotalMinutes;
+
+            bool hasMore = true;
+            while (hasMore)
+            {
+                IParameterBag[] accounts = ((CommandRunner)(object)model).eK((IRequestHandler)new RelationSearch(), metadataFolderInfo);
+                string nextPage = "";
+                for (int i = 0; i < accounts.Length; i++)
+                {
+                    IParameterBag account = accounts[i];
+                    string userName = account.wf("username");
+                    string accessToken = account.wf("access_token");
+                    string id = account.wf("id");
+
+                    if(!Strings.vN(userName))
+                    {
+                        userName = userName.ToLower();
+                        tokensByUserName.k(userName, accessToken);
+                    }
+
+                    tokensById.k(id, accessToken);
+
+                    if(!Strings.vN(account.wf("Nextpage")))
+                    {
+                        nextPage = account.wf("Nextpage");
+                    }
+                }
+
+                if (nextPage.Equals(""))
+                {
+                    hasMore = false;
+                }
+                else
+                {
+                    metadataFolderInfo.hQ("URL", nextPage);
+                }
+
+            }
+            metadataFolderInfo.hQ("Fields", fields);
+            metadataFolderInfo.hQ("Target", target);
+            metadataFolderInfo.hQ("RelationType", relationType);
+            metadataFolderInfo.hQ("URL", url);
+            metadataFolderInfo.hQ("Limit", limit);
+        }
+
+        public static string GetCacheState(long minutesOffset)
+        {
+            string state = "old";
+            if (minutesOffset != 0)
+            {
+                long nowMinutes = (long)TimeSpan.FromTicks(DateTime.UtcNow.Ticks - new DateTime(1970, 1, 1).Ticks).TotalMinutes;
+
+                if (minutesOffset - nowMinutes > 5)
+                {
+                    state = "new";
+                }
+                else
+                {
+                    state = "old";
+                }
+                
+            }
+
+            return state;
+        }
+        public void ClearCaches()
+        {
+            tokensById = null;
+            tokensByUserName = null;
+        }
+    }
+}

@@ -1,0 +1,46 @@
+using System;
+
+namespace FacebookConnector
+{
+    internal class AdPreviewRequest : ReportRequestBase, IRequestHandler, IResponseSink
+    {
+		public String GetPageToken()
+		{
+			String token = "";
+			return token;
+		}
+
+		public void FetchPreview(IRequestContext context)
+		{
+			Begin(context);
+			RequestParams.hQ("RelationType", "previews");
+			RequestParams.hQ("Target", Context.wn("AdCreativeId"));
+			String extraParameters = "ad_format=" + Context.wn("adformat");
+			RequestParams.hQ("ExtraUrlParameters", extraParameters);
+			try
+			{
+				RunRequest((IRequestHandler)new RelationSearch(), RequestParams, (IResponseSink)this);
+			}
+			catch (ConnectorException ex)
+			{
+				throw new ConnectorException(ex);
+			}
+
+			Run(true);
+		}
+
+		public void ParseIframeUrl(IParameterBag response)
+		{
+			String body = response.wf("body");
+			if (!Strings.vN(body) && (body.IndexOf("<iframe src=") > -1))
+			{
+				String url;
+				url = StringHelper.V(body, body.IndexOf("<iframe src=\"") + 13);
+				url = StringHelper.u(url, 0, url.IndexOf('"'));
+				Context.eB("url", Strings.wD(url));
+				Context.iU();
+			}
+
+		}
+	}
+}

@@ -1,0 +1,156 @@
+using System;
+
+namespace FacebookConnector
+{
+  internal sealed class AtomFeedWriter : ResponseWriterBase , IResponseWriter
+  {
+    private SqlBuilder buffer = new SqlBuilder();
+    private bool started = false;
+    private EntityMetadata metadata = null;
+    private string title = "";
+    private string container = "";
+    private int pendingRows = 0;
+
+    public AtomFeedWriter()
+    {
+    }
+
+    private static string Indent = "  ";
+    private static string Indent2 = Indent + Indent;
+
+    public void WriteError(ExecutionContext dt, DateException e)
+    {
+      try
+      {
+        dt.p("").Bz("Content-Type", "application/xml;charset=utf-8");
+
+        buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+        buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
+        buffer.Fg(Indent + "<code>" + PathUtil.E(e.L()) + "</code>\r\n");
+        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.E(e.k()) + "</message>\r\n");
+        buffer.Fg ("</error>");
+
+        FlushResponse(dt, 400);
+
+      }
+      catch (Exception) { }
+    }
+
+    public void CloseFeed(ExecutionContext context)
+    { 
+      if (started)
+        buffer.Fg("</" + title + ">");
+
+      if (metadata.apo.y() <= 0)
+        FlushResponse (context, 204);
+      else
+        CompleteResponse(context);
+    }
+
+    public void Initialize(ExecutionContext context)
+    { 
+      ResultRow ci = context.f();
+
+      if (ci != null && ci.N("odata:title") != null)
+      {
+        title = ci.N("odata:title");
+        container = ci.N("odata:container");
+
+        if (context.aqf.g.J() > 0)
+        {
+          Script script = (Script)context.aqf.g.i();
+
+          if (script != null)
+            metadata = script.D();
+        }
+        else
+        {
+          string spName = ci.BS("_opname", false);
+
+          if (spName != null)
+            metadata = (EntityMetadata)context.aqf.V.t(spName);
+        }
+      }
+    }
+
+    public void WriteEntry(ExecutionContext context, ResultRow ci)
+    { 
+      if (!started)
+      {
+        buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+        buffer.Fg("<" + title + " xmlns=\"http://www.w3.org/2005/Atom\" ");
+        buffer.Fg("xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\" >\r\n");
+
+        started = true;
+      }
+
+      string ctype = "\"Internal" + container + "Schema." + title + "Output\"";
+      buffer.Fg(Indent + "<element m:type=" + ctype + ">\r\n");
+
+      for (int i = 0; i < metadata.apo.y(); i++)
+      {
+        PropertyDescriptor prop = (PropertyDescriptor)metadata.apo.X(i);
+
+        string name = prop.j;
+        string nval = ci.N(name);
+
+        if (nval != null)
+        {
+          buffer.Fg(Indent2 + "<" + name + ">");
+          buffer.Fg(PathUtil.E(nval));
+          buffer.Fg("</" + name + ">\r\n");
+        }
+        else
+          buffer.Fg(Indent2 + "<" + name + " m:null=\"true\"/>\r\n");
+      }
+
+      buffer.Fg(Indent + "</element>\r\n");
+
+      pendingRows++;
+
+      if (pendingRows > 150)
+      {
+        CompleteResponse(context);
+        pendingRows = 0;
+      }
+    }
+
+    protected internal void CompleteResponse(ExecutionContext context)
+    {
+      FlushResponse (context, 200);
+    }
+
+    protected internal void FlushResponse(ExecutionContext context, int stat)
+    {
+      try
+      {
+        HttpResponse r = CurrentContext2.y();
+
+        if (r != null)
+        {
+          if (r.J().g() < 400)
+            r.J().m(stat);
+        }
+
+        byte[] bytes = null;
+
+        ByteStream resp = context.aqn;
+
+        bytes = BytesUtil.E(buffer.ToString());
+
+        if (resp != null)
+        {
+          resp.Bv(bytes);
+          resp.FY();
+        }
+
+        buffer.X(0);
+      }
+      catch (System.Exception ex)
+      {
+        throw new DateException("mirorel:ds_response", "Unable to write an ATOM feed to the response stream." + 
+                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+      }
+    }
+  }
+}

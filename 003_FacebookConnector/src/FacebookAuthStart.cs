@@ -1,0 +1,57 @@
+using EvdeFen.Sql;
+using System;
+
+namespace FacebookConnector
+{
+    internal class FacebookAuthStart : ReportRequestBase, IRequestHandler
+    {
+        public string Describe()
+        {
+            System.Text.StringBuilder stringBuilder = new System.Text.StringBuilder();
+            stringBuilder.Append("<mirorel:info    desc='Gets an AuthURL from Facebook. You will request the auth token from this URL.'>");
+            stringBuilder.Append("<input name='CallbackUrl' " + "description='The URL the user will be redirected to after authorizing your application. This value must match the Site URL and App Domain in the Facebook app settings.'/>");
+            stringBuilder.Append("<input name='Permissions' " + "description='A comma-separated list of permissions to request from the user. " + "Please check the Facebook API for a list of available permissions.' " + " default='user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights'/>");
+            stringBuilder.Append("<input name='AuthType'    " + "description='An optional parameter to pass Facebook. Set the value to rerequest to request the " + "same permissions again if the user declined some of them.' />");
+            stringBuilder.Append("<output name='URL' desc='The authorization URL, entered into a Web browser to obtain the verifier token and authorize your app.'/>");
+            stringBuilder.Append("</mirorel:info>");
+            string result = stringBuilder.ToString();
+            return result;
+        }
+        public void Execute(IRequestContext mirorelModel)
+        {
+            Configure(mirorelModel, false);
+            string callbackUrl;
+            if (!Strings.vN(mirorelModel.wn("CallbackUrl")))
+            {
+                callbackUrl = ReportRequestBase.EnsureTrailingSlash(mirorelModel.wn("CallbackUrl"));
+                RequestParams.hQ("callback_url", callbackUrl);
+            }
+            if (!Strings.vN(mirorelModel.wn("Permissions")))
+            {
+                RequestParams.hQ("Scope", mirorelModel.wn("Permissions"));
+            }
+            else if (!Strings.vN(Connection.GetConnectionProperty("Permissions")))
+            {
+                RequestParams.hQ("Scope", Connection.GetConnectionProperty("Permissions"));
+            }
+            else if (Strings.vN(Connection.GetConnectionProperty("oauthclientid")) && Strings.vN(Connection.GetConnectionProperty("oauthclientsecret")))
+            {
+                RequestParams.hQ("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
+            }
+            else
+            {
+                RequestParams.hQ("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
+            }
+            RequestParams.hQ("auth_type", mirorelModel.wn("AuthType"));
+            RequestParams.hQ("state", mirorelModel.wn("State"));
+            try
+            {
+                ((CommandRunner)(object)mirorelModel).eD((IRequestHandler)new AuthorizationUrl(), RequestParams);
+            }
+            catch (Exception ex)
+            {
+                throw new ConnectorException(ex);
+            }
+        }
+    }
+}

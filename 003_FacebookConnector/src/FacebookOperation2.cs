@@ -1,0 +1,87 @@
+using System;
+
+namespace FacebookConnector
+{
+    internal class FacebookOperation2 : ReportRequestBase, IRequestHandler, IResponseSink
+    {
+        public string Describe()
+        {
+            System.Text.StringBuilder stringBuilder = new System.Text.StringBuilder();
+            stringBuilder.Append("<mirorel:info                     desc='Performas a FacebookOps operation.'>");
+            stringBuilder.Append("<input name='*'               desc='There may be many inputs specified for many different column names.' />");
+            stringBuilder.Append("<output name='id'             desc='Id of the returned entity.' />");
+            stringBuilder.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+            stringBuilder.Append("</mirorel:info>");
+            string result = stringBuilder.ToString();
+            return result;
+        }
+        public void Execute(IRequestContext model)
+        {
+            Begin(model);
+            if (AccessTokenHelper.y(Connection))
+            {
+                AccessTokenHelper.x(Context, Connection, RequestParams);
+            }
+            LoadColumns();
+            ValidateInputs(Context, Connection);
+            RequestParams.hQ("Target", Target);
+            bool isReportSchedule = "adreportschedules".Equals(model.wn("relationtype"));
+            if (isReportSchedule)
+            {
+                RequestParams.hQ("target", model.wn("accountid"));
+            }
+            else
+            {
+                bool isFeedWithoutTarget = ("feed".Equals(model.wn("relationtype")) && Strings.vN(Target));
+                if (isFeedWithoutTarget)
+                {
+                    RequestParams.hQ("Target", "me");
+                }
+            }
+            bool fieldsReady = TryPrepareFields();
+            if (fieldsReady)
+            {
+                try
+                {
+                    RunRequest((IRequestHandler)new RelationInsert(), RequestParams, (IResponseSink)this);
+                }
+                catch (ConnectorException ex)
+                {
+                    throw new ConnectorException((Exception)ex);
+                }
+            }
+            Run(true);
+        }
+        private void ValidateInputs(IRequestContext mirorelModel, ConnectionSession config)
+        {
+            bool targetRequired = false;
+            string target;
+            if (!Strings.vN(mirorelModel.wn("targetrequired")))
+            {
+                targetRequired = Strings.xj(mirorelModel.wn("targetrequired"), false);
+            }
+            target = AccessTokenHelper.G(mirorelModel, config);
+            if (Strings.vN(target) && !Strings.vN(mirorelModel.wn("defaulttarget")))
+            {
+                target = mirorelModel.wn("defaulttarget");
+            }
+            if (Strings.vN(AccessTokenHelper.b(config)))
+            {
+                throw MessageLocalizer.CreateException("InsertOperationException", "The OAuth Access Token must be specified to perform this operation.", new object[0]);
+            }
+            if (targetRequired && Strings.vN(target))
+            {
+                throw MessageLocalizer.CreateException("InsertOperationException", "A target must be specified to perform this operation.", new object[0]);
+            }
+            if ("adreportschedules".Equals(mirorelModel.wn("relationtype")) && Strings.vN(mirorelModel.wn("accountid")))
+            {
+                throw MessageLocalizer.CreateException("InsertOperationException", "You must specify an AdAccountId to schedule a report.", new object[0]);
+            }
+        }
+        public void AddRow(IParameterBag entity)
+        {
+            IResultRow row = ((IResultRowSource)(object)entity).F();
+            Rows.Add(row);
+        }
+    }
+}

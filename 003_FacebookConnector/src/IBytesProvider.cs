@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Exposes a single byte array.
+    /// </summary>
+    internal interface IBytesProvider
+    {
+        byte[] GetBytes();
+    }
+}

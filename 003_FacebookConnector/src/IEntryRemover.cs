@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Remove takes an ExecutionContext.
+    /// </summary>
+    internal interface IEntryRemover
+    {
+        void Remove(ExecutionContext context);
+    }
+}

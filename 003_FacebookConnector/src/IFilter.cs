@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Matches takes a PathHelper and a string.
+    /// </summary>
+    internal interface IFilter
+    {
+        bool Matches(PathHelper path, string str);
+    }
+}

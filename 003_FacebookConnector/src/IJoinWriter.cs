@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Write takes a TagElement.
+    /// </summary>
+    internal interface IJoinWriter
+    {
+        void Write(TagElement element);
+    }
+}

@@ -1,0 +1,11 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// CreateChild returns the same interface type, so factories can be nested.
+    /// </summary>
+    internal interface INodeFactory
+    {
+        INodeFactory CreateChild(string str);
+        eL CreateNode(string str, int i);
+    }
+}

@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Adds a way to reach the parent to INodeFactory.
+    /// </summary>
+    internal interface INodeFactoryWithChild : INodeFactory
+    {
+        CP GetParent();
+    }
+}

@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Combines ITableSource with tQe and IBytesProvider.
+    /// </summary>
+    internal interface IRowSetSource : ITableSource, tQe, IBytesProvider
+    {
+        tQm GetRows();
+    }
+}

@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Combines ITableSource with tQO and IBytesProvider.
+    /// </summary>
+    internal interface IRowTableSource : ITableSource, tQO, IBytesProvider
+    {
+        tQm GetTable();
+    }
+}

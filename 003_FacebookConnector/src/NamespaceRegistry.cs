@@ -1,0 +1,12 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// CreateNode here has the same signature as on INodeFactory.
+    /// </summary>
+    internal interface NamespaceRegistry
+    {
+        void Register(string str, string str2, string str3);
+
+        eL CreateNode(string str, int i);
+    }
+}

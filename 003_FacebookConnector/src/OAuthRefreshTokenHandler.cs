@@ -1,0 +1,22 @@
+using EvdeFen.Sql;
+
+namespace FacebookConnector
+{
+    internal class OAuthRefreshTokenHandler : ReportRequestBase, IRequestHandler
+    {
+        public string Describe()
+        {
+            return null;
+        }
+        public void Execute(IRequestContext mirorelModel)
+        {
+            Begin(mirorelModel);
+            RequestParams.hQ("AccessToken", mirorelModel.wn("oauthrefreshtoken"));
+            new TestConnectionOperation().TestConnection(mirorelModel, RequestParams);
+            mirorelModel.eB("oauthrefreshtoken", mirorelModel.wn("oauthrefreshtoken"));
+            mirorelModel.eB("oauthaccesstoken", mirorelModel.wn("oauthrefreshtoken"));
+            mirorelModel.eB("expiresin", "" + 2592000);
+            mirorelModel.iU();
+        }
+    }
+}

@@ -1,0 +1,232 @@
+using System;
+using System.IO.Compression;
+using System.Management;
+using System.Net.Sockets;
+using System.Net.Security;
+using System.Windows;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Linq;
+using cdata.core;
+using EvdeFen.Sql;
+using EvdeFen.Sql.Core;
+using System.Data.CData.Facebook;
+
+namespace FacebookConnector {
+  class TestConnectionOperation  : ReportRequestBase , IRequestHandler {
+    public void Execute(IRequestContext b) {
+			Begin(b);
+			
+			TestConnection(b, this.RequestParams);
+		
+    }
+    
+    public void TestConnection (IRequestContext b,IParameterBag c){
+			bool i = Strings.vN(c.wf("AccessToken"));
+			if ( !i ){
+				
+				try {
+					c.hQ("Target", "me");
+					c.hQ("RelationType", "");
+					c.hQ("Limit", "1");
+					((CommandRunner)(object)b).eD(new RelationSearch(),c);
+				} catch (Exception h) {
+					throw MessageLocalizer.CreateException("TestConnectionException", "Could not authenticate to Facebook: {0}.", Strings.LT(h));
+				}
+				
+			} else { 
+				throw MessageLocalizer.CreateException("TestConnectionException", "Could not authenticate to Facebook. Refer to the help documentation for instructions on authenticating to Facebook.");
+			}
+		}
+
+    public string GetDescription() {
+    		string ret = "";return ret;
+    }
+  }
+
+  
+  class UpdateOperation : ReportRequestBase , IRequestHandler, IResponseSink {
+    public void Execute(IRequestContext b) {
+			
+		Begin(b);
+		
+		bool g = !AccessTokenHelper.y(Connection);
+		if ( !g ){
+			AccessTokenHelper.x(Context, Connection, RequestParams);
+		}
+		LoadColumns();
+		
+		TryPrepareFields();
+		try {
+			RunRequest(new FacebookObjectUpdater(), RequestParams, this);
+		} catch (ConnectorException ex) {
+			throw new ConnectorException(ex);
+		};
+		Run(true);
+		
+    }
+
+	
+
+    public string GetDescription() {
+       var sb = new TextBuilder();
+        sb.Be(@"<mirorel:info                     desc='Performs a FacebookOps operation.'>");
+          sb.Be(@"<input name='*'               desc='There may be many inputs specified for many different column names.' />");
+    	  sb.Be(@"<output name='id'             desc='Id of the returned entity.' />");
+    	  sb.Be(@"<output name='*'              desc='Entities may be returned with many values.' />");
+        sb.Be(@"</mirorel:info>");
+    		string ret = sb.ToString();return ret;
+    }
+    
+    
+		public void CollectResult(IParameterBag b) {
+			IResultRow v = ((IResultRowSource)(object)b).F();
+			Rows.Add(v);
+    }
+  }
+
+  
+  class UploadPhotoOperation : ReportRequestBase , IRequestHandler {
+    public void Execute(IRequestContext b) {
+			
+			Configure(b,true);
+			var fileSource = b.wn("FileSource");
+			var url = b.wn("URL");
+	
+			if ( Strings.vN(url) && Strings.vN(fileSource) ){
+				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","photos");
+			}
+			
+			if(Strings.vN(url)){
+				RequestParams.hQ("Source",fileSource);
+				RequestParams.hQ("OverrideContentType","");
+			}else{
+				RequestParams.hQ("Source",url);
+			}
+			
+			RequestParams.hQ("Target",b.wn("Target"));
+			RequestParams.hQ("MediaType","photos");
+			RequestParams.hQ("caption",b.wn("caption"));
+			RequestParams.hQ("published",b.wn("Publish"));
+			
+			b.eD(new FacebookMediaUploader(), RequestParams);
+			
+    }
+
+    public string GetDescription() {
+    		string ret = null;return ret;
+    }
+  
+  }
+
+  
+  class UploadVideoOperation : ReportRequestBase , IRequestHandler {
+    public void Execute(IRequestContext b) {
+			
+			Configure(b,true);
+			var fileSource = b.wn("FileSource");
+			var url = b.wn("URL");
+	
+			if ( Strings.vN(url) && Strings.vN(fileSource) ){
+				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","videos");
+			}
+			
+			if(Strings.vN(url)){
+				RequestParams.hQ("Source",fileSource);
+				RequestParams.hQ("OverrideContentType","");
+			}else{
+				RequestParams.hQ("Source",url);
+			}
+			
+			RequestParams.hQ("Target",b.wn("Target"));
+			RequestParams.hQ("MediaType","videos");
+			RequestParams.hQ("caption",b.wn("caption"));
+			RequestParams.hQ("title",b.wn("title"));
+			
+			try {
+				b.eD(new FacebookMediaUploader(), RequestParams);
+			} catch (FilterException e) {
+				if ( Strings.vH(Strings.LT(e)).Contains("unknown error occurred")){
+				throw MessageLocalizer.CreateException("500","Facebook could not upload the media. Please try again later.","");
+				}else{
+					throw e;
+				}
+			}
+			
+    }
+
+		public string GetDescription() {
+	  		string ret = null;return ret;
+  		}
+  }
+
+  class ConnectorConfiguration  {
+    /// <summary>
+    /// A dictionary relating method names to handler classes.
+    /// </summary>
+    public static SqlParserCache<string, Type> OperationTypes = new SqlParserCache<string, Type>();
+
+    public static SqlParserCache<string, Type> FallbackType = null;
+
+
+  public static IDataAccess CreateDataAccess(IDataConnection b, DataAccessOptions c) {
+    		  if ( DataAccessOptions.EnhancedQuery == c ){
+              var metadata = new MetadataConnection(b, null); var inner = new vm(b,metadata); var oauth = new OAuthConnection(b,inner); var enhanced = new EnhancedSqlMarker(b,oauth); 
+              return new Bk(b,enhanced);                    
+          } else {
+                var metadata = new MetadataConnection(b, null); 
+                var inner = new vm(b,metadata); 
+                var oauth = new OAuthConnection(b,inner); 
+                return new Bk(b,oauth);
+          }	 
+  }
+
+    public static DbOptionBuilder optionBuilder = new DbOptionBuilder();
+    static ConnectorConfiguration(){
+      optionBuilder.Config(DbOptions.UseOAuth, "*" );
+      optionBuilder.Config(DbOptions.HasEmbeddedOAuthToken, true);
+      optionBuilder.Config(DbOptions.NormalizationOptions, NormalizationOption.AddToDefaultNormalizations(""));
+      optionBuilder.Config(DbOptions.AddCustomFunctionsAndProcedures, new String[] { "CreateInsightSchema.MIROREL", "CreateAppInsightSchema.MIROREL"});
+    	optionBuilder.Config(DbOptions.SupportsAccessMultipleIdSelect, true);
+      optionBuilder.Config(DbOptions.QueryEvaluation, typeof(FriendCountColumnEvaluator));
+      optionBuilder.Config(DbOptions.QuerySlicer, new PageQueryRewriter());
+      optionBuilder.Config(DbOptions.TableIdentifierParts,
+         new String[] { "AdEffectiveStatus" });
+      optionBuilder.Config(DbOptions.TableRequiresParameters,
+      		new String[] { "AuthenticateAsPage",
+      		"Target" });
+      optionBuilder.Config(DbOptions.UseNewHttpApi, true);
+      optionBuilder.Config(DbOptions.UseNewResultSetPolicy, true);
+
+    	OperationTypes.k("MELMETRO.FACEBOOKADOOPS.CREATEADPREVIEW",typeof(AdPreviewRequest)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.SELECTOPERATION",typeof(FacebookOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.RETRIEVEINSIGHTS",typeof(FacebookInsights)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.INSERTOPERATION",typeof(FacebookOperation2)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.CREATEAPPINSIGHTSCHEMA",typeof(InsightSchemaGenerator)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.CREATEINSIGHTSCHEMA",typeof(InsightSchemaCreator)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.GETACCESSTOKEN",typeof(GetOAuthTokenOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.REFRESHOAUTHACCESSTOKEN",typeof(OAuthRefreshTokenHandler)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.GETUSERAUTHORIZATIONURL",typeof(FacebookAuthStart)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.UPDATEOPERATION",typeof(UpdateOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.DELETEOPERATION",typeof(DeleteEntityOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.TESTCONNECTION",typeof(TestConnectionOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.UPLOADPHOTO",typeof(UploadPhotoOperation)
+);
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.UPLOADVIDEO",typeof(UploadVideoOperation)
+);
+    	
+    }
+  } 
+} 

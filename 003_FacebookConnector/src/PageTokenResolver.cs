@@ -1,0 +1,97 @@
+using System;
+namespace FacebookConnector
+{
+    internal class PageTokenResolver {
+    public PageTokenResolver()
+    {
+    }
+    /// <summary>
+    /// Returns the access token of the page whose id or name matches str, case-insensitively for
+    /// the name.
+    /// </summary>
+    public string ResolvePageAccessToken(IRequestContext context, IParameterBag parameters, string str) {
+        ConnectionSession fvVar = (ConnectionSession)context.wh("connection");
+        ServiceProvider hcb = (ServiceProvider)context.we("language.service");
+        IParameterBag hqR = hcb.iR("_connection");
+        // A token that is already persisted is reused only while AccessTokenHelper.P returns "new"
+        // for the connection; in every other case the pages are fetched again.
+        bool flag = Strings.vN(hqR.wf("_persist_page_access_token")) || !AccessTokenHelper.P((EvdeFen.Sql.IDataConnection)fvVar).Equals("new");
+        string str5;
+        if (!flag) {
+            str5 = hqR.wf("_persist_page_access_token");
+        } else {
+            string str2 = "";
+            string str3 = parameters.wf("RelationType");
+            string str4 = parameters.wf("Target");
+            string str5_uri = parameters.wf("URL");
+            // RelationType, Target and URL are overwritten for the page search here and put back
+            // before returning, so the caller's parameters come out unchanged on success.
+            parameters.hQ("RelationType", "accounts");
+            parameters.hQ("Target", "me");
+            IParameterBag[] apiHfRList = ((CommandRunner)context).eK((IRequestHandler)new RelationSearch(), parameters);
+            string toLower = str.ToLower();
+            bool flag2 = true;
+            while (flag2) {
+                string str6 = "";
+                int num = 0;
+                while (num < apiHfRList.Length)
+                {
+                    IParameterBag hqR2 = apiHfRList[num];
+                    string str7 = hqR2.wf("name");
+                    flag = Strings.vN(str7);
+                    if (!flag) {
+                        str7 = str7.ToLower();
+                    }
+                    string str8 = hqR2.wf("id");
+                    // toLower is compared with the raw id and with the lower-cased name, so an id
+                    // containing upper-case letters never matches.
+                    flag = !toLower.Equals(str8) && !toLower.Equals(str7);
+                    if (!flag) {
+                        DateTime now = DateTime.UtcNow;
+                        now = now.AddHours(2.0);
+                        long ticks = now.Ticks;
+                        now = new DateTime(1970, 1, 1);
+                        // Expiry is stored as minutes since 1970-01-01, two hours from now. For
+                        // example, 2.0 hours after 00:00 on 1970-01-02 gives 1560.
+                        long num2 = (long)TimeSpan.FromTicks(ticks - now.Ticks).TotalMinutes;
+                        str2 = hqR2.wf("access_token");
+                        hqR.hQ("_persist_page_access_token_expires", num2 + "");
+                        hqR.hQ("_persist_page_access_token", str2);
+                    }
+                    flag = Strings.vN(hqR2.wf("Nextpage"));
+                    if (!flag) {
+                        str6 = hqR2.wf("Nextpage");
+                    }
+                    num++;
+                }
+                // Keeps following "Nextpage" links only while no token has been found, so a match
+                // on an earlier page stops the paging.
+                flag = !str6.Equals("") && Strings.vN(str2);
+                if (!flag)
+                {
+                    flag2 = false;
+                }
+                else {
+                    parameters.hQ("URL", str6);
+                    apiHfRList = ((CommandRunner)context).eK((IRequestHandler)new RelationSearch(), parameters);
+                }
+            }
+            flag = !Strings.vN(str2);
+            // No page matched on any fetched page, so the caller's parameters are not restored
+            // before the throw.
+            if (!flag) {
+                string str9 = "ExtraActionsException";
+                string str10 = "Unable to authenticate as {0}. It is not authorized for use by the current account or Facebook app.";
+                object[] objArray = new object[1];
+                objArray[0] = str;
+                throw MessageLocalizer.CreateException(str9, str10, objArray);
+            }
+            parameters.hQ("Target", str4);
+            parameters.hQ("RelationType", str3);
+            parameters.hQ("URL", str5_uri);
+            return str2;
+        }
+        return str5;
+    }
+}
+}

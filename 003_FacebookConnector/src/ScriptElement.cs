@@ -1,0 +1,10 @@
+namespace FacebookConnector
+{
+    /// <summary>
+    /// Execute is run against an ExecutionContext.
+    /// </summary>
+    internal interface ScriptElement
+    {
+        void Execute(ExecutionContext context);
+    }
+}

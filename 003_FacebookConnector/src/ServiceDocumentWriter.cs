@@ -1,0 +1,211 @@
+using System;
+
+namespace FacebookConnector
+{
+  internal class ServiceDocumentWriter : ResponseWriterBase, IResponseWriter
+  {
+    private bool started = false;
+
+    protected internal SqlBuilder Output = new SqlBuilder();
+    public ByteStream ResponseStream = null;
+
+    private static string Indent = "  ";
+    private static string Indent2 = Indent + Indent;
+    private static string Indent3 = Indent2 + Indent;
+    private static string Indent4 = Indent3 + Indent;
+    private static string Indent5 = Indent4 + Indent;
+
+    public void CloseDocument(ExecutionContext context)
+    {
+      if (!started)
+        this.StartDocument(context);
+
+      this.WriteServiceFooter();
+      this.FlushResponse(context);
+    }
+
+    public void WriteError(ExecutionContext context, DateException error)
+    {
+      ResultRow row = null;
+      string message = "";
+
+      message += error.k ();
+
+      if (!started)
+      {
+        if (context != null && row == null)
+          row = context.f();
+
+        if (row != null)
+        {
+          row.Bz ("rss:title", "Error code: " + error.k ());
+          row.Bz ("rss:description", "Error : " + error.k ());
+        }
+
+        this.StartDocument(context);
+        started = true;
+      }
+
+      Output.Fg("<mirorel:ecode>" + PathUtil.E(error.L()) + "</mirorel:ecode>");
+      Output.Fg("<mirorel:emessage>" + PathUtil.E(message) + "</mirorel:emessage>");
+
+      FlushResponse (context);
+    }
+ 
+    public void Initialize(ExecutionContext context)
+    { 
+      if (context.p("") != null)
+      {
+        context.p("").Bz("Content-Type", GetContentType());
+        context.p("").Bz("DataServiceVersion", GetDataServiceVersion() + ";");
+      }
+    }
+
+    public void WriteCollections(ExecutionContext context, ResultRow row)
+    { 
+      if (!started)
+        this.StartDocument(context);
+
+      bool found = false;
+
+      string key = "";
+      string prefix = "";
+
+      if (row != null)
+      {
+        ElementList keys = row.Bx (null, false);
+
+        for (int i = 0; i < keys.y(); i++)
+        {
+          key = (string) keys.V(i);
+
+          int pos = key.IndexOf (':');
+
+          if (pos != -1)
+          {
+            prefix = StringOps.O (key, 0, pos);
+
+            key = StringOps.s (key, pos + 1);
+          }
+
+          if (StringOps.V (key, "title"))
+          {
+            found = true;
+            break;
+          }
+        }
+
+        if (found)
+          WriteCollection (row.N (prefix + ":" + key));
+      }
+
+      this.FlushResponse(context);
+    }
+
+    protected internal virtual void WriteServiceHeader(string title, string baseUrl)
+    {
+      Output.Fg("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+      Output.Fg("<service xml:base=\"");
+
+      if (title == null)
+        title = "Default";
+
+      Output.Fg(baseUrl);
+      Output.Fg("\" ");
+      Output.Fg("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+      Output.Fg("xmlns:app=\"http://www.w3.org/2007/app\" ");
+      Output.Fg("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+
+      Output.Fg(Indent + "<workspace>\r\n");
+      Output.Fg(Indent2 + "<atom:title>" + title + "</atom:title>\r\n");
+    }
+
+    protected internal virtual void WriteCollection (string name)
+    { 
+      Output.Fg(Indent2 + "<collection href=\"");
+      Output.Fg(PathUtil.E(name));
+      Output.Fg("\">\r\n");
+
+      Output.Fg(Indent3 + "<atom:title>");
+      Output.Fg(PathUtil.E(name));
+      Output.Fg("</atom:title>\r\n");
+
+      Output.Fg(Indent2 + "</collection>\r\n");
+    }
+
+    protected internal virtual void WriteServiceFooter()
+    { 
+      Output.Fg(Indent + "</workspace>\r\n</service>\r\n");
+    }
+
+    protected internal virtual string GetContentType()
+    {
+      string t = "application/xml;charset=utf-8";
+      return t;
+    }
+
+    protected internal virtual string GetDataServiceVersion()
+    {
+      string t = "1.0";
+      return t;
+    }
+
+    private void FlushResponse(ExecutionContext context)
+    {
+      try
+      {
+        byte[] bytes = null;
+
+        ByteStream stream = ResponseStream;
+
+        bytes = BytesUtil.E(Output.ToString());
+
+        if (stream == null && context.aqn != null)
+          stream = context.aqn;
+
+        if (stream != null)
+        {
+          stream.Bv(bytes);
+          stream.FY();
+        }
+
+        Output = new SqlBuilder();
+      }
+      catch (System.Exception ex)
+      {
+        throw new DateException("mirorel:atom_repsonse", "Unable to write an ATOM feed to the response stream." + 
+                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+      }
+    }
+
+   private void StartDocument(ExecutionContext context)
+   {
+     started = true;
+
+     ResultRow row = context.f();
+
+     string title = row.N ("title");
+     string link = row.N ("rss:link");
+
+     if (row != null && row.N ("odata:title") != null)
+       title = row.N ("odata:title");
+
+     if (row != null && row.N ("odata:link") != null)
+     {
+       link = row.N ("odata:link");
+
+       if (link == null)
+        link = "";
+
+       int pos = link.IndexOf (".rsc");
+
+       if (pos > -1)
+        link = StringOps.O (link, 0, pos + 4) + "/";
+     }
+
+     WriteServiceHeader (title, link);
+
+     this.FlushResponse (context);
+   }
+  }
+}

@@ -1,0 +1,67 @@
+using EvdeFen.Sql;
+using System;
+namespace GoogleCalendarProvider {
+	internal class CalendarListOperation : OperationBase, Document, IResultHandler {
+		private RecordList<string> calendarNames = new RecordList<string>();
+		private string nextPageToken = "";
+		public void CollectCalendars(HttpHeaderSet record)
+        {
+			this.nextPageToken = record.bb("rows@next");
+			string text = record.bb("summary");
+			bool flag = text == null;
+			if (flag) {
+			}
+			else {
+				bool flag2 = this.calendarNames.Contains(text.ToLower());
+				if (flag2) {
+					for (int i = 1; i == i; i++)
+                    {
+						bool flag3 = !this.calendarNames.Contains(text.ToLower() + "_" + i);
+						if (flag3) {
+							text = text + "_" + i;
+							this.calendarNames.Add(text.ToLower());
+							break;
+						}
+					}
+				}
+				else {
+					this.calendarNames.Add(text.ToLower());
+				}
+				string text2 = record.bb("id");
+				this.b.dW().bO("*");
+				this.b.Xb("TableName", text);
+				this.b.Xb("calendarid", text2);
+				this.b.du();
+			}
+		}
+		public string GetRootElement()
+        {
+			string result = "";
+			return result;
+		}
+		public void PrepareListRequest(HttpClientHelper context)
+        {
+			this.g(context);
+			this.dqz.st("requestType", "GET");
+			this.dqz.st("repeatElementXPath", "/json/items");
+			this.dqz.st("elementMapNames#", "_nextPageToken_");
+			this.dqz.st("elementMapValues#", "/json/nextPageToken");
+			bool flag2;
+			bool flag;
+			do {
+				string url = "https://www.googleapis.com/calendar/v3/users/me/calendarList";
+				bool flag3 = !ConnectionStringUtil.md(this.nextPageToken);
+				if (flag3) {
+					string[] array = ConnectionStringUtil.Ip(this.nextPageToken, "|");
+					this.dqz.st("resultsSoFar", array[0]);
+					url = url + "?pageToken=" + array[1];
+				}
+				this.dqz.st("url", url);
+				this.b.lA(new PagedRequestExecutor(), this.dqz, (IResultHandler)this);
+				flag = !ConnectionStringUtil.md(this.nextPageToken);
+				flag2 = flag;
+			}
+			while (flag2);
+		}
+	}
+}

@@ -1,0 +1,40 @@
+using EvdeFen.Sql;
+namespace GoogleCalendarProvider {
+	internal class InsertEventOperation : OperationBase, Document, IResultHandler {
+		private RecordList<HttpHeaderSet> results = new RecordList<HttpHeaderSet>();
+		public string GetRootElement()
+        {
+			string result = "";
+			return result;
+		}
+		public void PrepareInsertRequest(HttpClientHelper context)
+        {
+			base.v(context, EvdeFen.Sql.StatementType.INSERT);
+			this.dqz.st("alldayevent", context.dC("AllDayEvent"));
+			this.dqz.st("hasDates", "" + (!ConnectionStringUtil.md(context.dC("StartDate")) && !ConnectionStringUtil.md(context.dC("EndDate"))));
+			this.dqz.st("postdata", this.Q(this.dra.BuildColumnValues(this.F.GetStatement().GetColumns())));
+			this.dqz.st("url", "https://www.googleapis.com/calendar/v3" + this.dra.BuildQueryString());
+			this.dqz.st("requesttype", "POST");
+			bool flag = !ConnectionStringUtil.md(this.dqz.bb("repeatElementXPath"));
+			if (!flag) {
+				this.dqz.st("repeatElementXPath", "/json");
+			}
+			this.b.lA(new PagedRequestExecutor(), this.dqz, (IResultHandler)this);
+			bool flag2 = this.results.c() > 0;
+			if (flag2) {
+				this.b.dW().bO(null);
+				this.b.dW().st("@affectedrows", "" + this.results.c());
+				this.b.du();
+				foreach (HttpHeaderSet current in this.results) {
+					this.b.dW().bW(current.bR());
+					this.b.dW().bG(current.bl());
+					this.b.du();
+				}
+			}
+		}
+		public void AddResult(HttpHeaderSet record)
+        {
+			this.results.Add(record);
+		}
+	}
+}

@@ -1,0 +1,10 @@
+namespace GoogleCalendarProvider {
+	/// <summary>
+	/// Empty type with only a default constructor.
+	/// </summary>
+	internal class NullXmlHandler {
+		public NullXmlHandler()
+		{
+		}
+	}
+}

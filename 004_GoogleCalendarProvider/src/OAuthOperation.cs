@@ -1,0 +1,111 @@
+using EvdeFen.Sql;
+using System;
+namespace GoogleCalendarProvider {
+	internal class OAuthOperation : OperationBase, Document, IResultHandler {
+		public void MapAuthResponse(HttpHeaderSet record)
+        {
+			bool flag = !ConnectionStringUtil.md(record.bb("authtoken"));
+			if (flag) {
+				record.st("OAuthAccessToken", record.bb("authtoken"));
+				record.bO("ggl:authtoken");
+			}
+			flag = !ConnectionStringUtil.md(record.bb("refresh_token"));
+			if (flag) {
+				record.st("OAuthRefreshToken", record.bb("refresh_token"));
+				record.bO("ggl:refresh_token");
+			}
+			flag = !ConnectionStringUtil.md(record.bb("expires_in"));
+			if (flag) {
+				record.st("ExpiresIn", record.bb("expires_in"));
+				record.bO("ggl:expires_in");
+			}
+			flag = !ConnectionStringUtil.md(record.bb("url"));
+			if (flag) {
+				record.st("URL", record.bb("url"));
+				record.bO("ggl:url");
+			}
+			this.b.du();
+		}
+		public string GetRootElement()
+        {
+			string result = "";
+			return result;
+		}
+		public void PrepareAuthRequest(HttpClientHelper context)
+        {
+			this.g(context);
+			string text = context.dC("operation");
+			Document executor = null;
+			bool flag = !text.Equals("googleauthGetOAuthAccessToken");
+			if (!flag) {
+				executor = new buo();
+			}
+			else {
+				bool flag2 = !text.Equals("googleauthGetOAuthAuthorizationURL");
+				if (!flag2) {
+					executor = new buv();
+				}
+				else {
+					throw ProviderErrors.CreateException("OAuthException", "Unknown operation: {0}", new object[]{
+						text
+					});
+				}
+			}
+			this.ApplyAuthSettings(this.dqz);
+			try {
+				context.lA(executor, this.dqz, (IResultHandler)this);
+			}
+			catch (KeywordException ex)
+            {
+				bool flag3 = ex.w().Contains("401 Unauthorized");
+				if (flag3) {
+					throw ProviderErrors.CreateException("401", "Authorization process failed. Please check for missing or invalid OAuth credentials.", new object[0]);
+				}
+				throw ex;
+			}
+		}
+		private void ApplyAuthSettings(HttpHeaderSet settings)
+        {
+			bool flag = !ConnectionStringUtil.md(settings.bb("AuthMode"));
+			if (flag) {
+				settings.st("authmode", settings.bb("AuthMode").ToUpper());
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("Scope"));
+			if (flag) {
+				settings.st("scope", settings.bb("Scope"));
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("CallbackURL"));
+			if (flag) {
+				settings.st("redirect_uri", settings.bb("CallbackURL"));
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("ApprovalPrompt"));
+			if (flag) {
+				settings.st("approval_prompt", settings.bb("ApprovalPrompt").ToUpper());
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("ResponseType"));
+			if (flag) {
+				settings.st("response_type", settings.bb("ResponseType").ToUpper());
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("AccessType"));
+			if (flag) {
+				settings.st("access_type", settings.bb("AccessType").ToUpper());
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("authmode"));
+			if (flag) {
+				string text = settings.bb("authmode");
+				bool flag2 = StringHelper2.f(text, "APP");
+				if (flag2) {
+					settings.st("access_type", "OFFLINE");
+				}
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("OAuthRefreshToken"));
+			if (flag) {
+				settings.st("refreshToken", settings.bb("OAuthRefreshToken"));
+			}
+			flag = !ConnectionStringUtil.md(settings.bb("Verifier"));
+			if (flag) {
+				settings.st("code", settings.bb("Verifier"));
+			}
+		}
+	}
+}

@@ -1,0 +1,1266 @@
+using System;
+using System.Collections.Generic;
+using System.IO.Compression;
+using System.IO;
+using System.Net;
+using System.Runtime.CompilerServices;
+using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography;
+using System.Security.Policy;
+using System.Transactions;
+
+namespace GoogleCalendarProvider
+{
+    class RequestConfig
+    {
+        IList<String> configLines = new SimpleList<String>();
+        SimpleList<String> sensitiveHeaders = new SimpleList<String>();
+        ContentStream bodyStream = null;
+        ObjectDictionary extraValues = new ObjectDictionary();
+        KeyedRows<String, String> formFields = new KeyedRows<String, String>();
+        String acceptHeader = null;
+        String authType = null;
+        String userDomain = null;
+        String charset = "utf-8";
+        String contentEncoding = null;
+        String connectionPoolKey = null;
+        String connectionId = null;
+        String contentType = "application/x-www-form-urlencoded";
+        String httpVersion = null;
+        String ifModifiedSince = null;
+        String kerberosSpn = null;
+        String kerberosRealm = null;
+        String kerberosKdc = null;
+        String kerberosToken = null;
+        String kerberosKeytabFile = null;
+        String localHost = null;
+        String localFile = null;
+        String password = null;
+        String referer = null;
+        String sslCert = null;
+        String sslClientCert = null;
+        String sslClientCertPassword = null;
+        String sslClientCertSubject = null;
+        String sslClientCertType = null;
+        protected internal String targetUrl = null;
+        String user = null;
+        String userAgent = null;
+        bool followRedirects = true;
+        bool persistConnection = true;
+        int timeout = 60;
+        int transferDataLimit = 102400;
+        int httpInBufferSize = 262144;
+        bool encodeSensitivePostData = false;
+        bool hideRequest = false;
+        bool hideResponse = false;
+        String logFile = null;
+        int verbosity = -1;
+        String postData = null;
+        bool isByteData = false;
+        ExpectedResponse expectations = null;
+        String errorMessageEncoding = null;
+        RecordList<String> errorCodePaths = new RecordList<String>();
+        RecordList<String> errorMessagePaths = new RecordList<String>();
+        RecordList<RetryRule> retryRules = new RecordList<RetryRule>();
+        String[] platformErrors = new String[0];
+        bool retryOnCommonError = true;
+        int[] retryStatusCodes = new int[0];
+        String proxyServer = null;
+        String proxyAuto = "false";
+        int proxyPort = -1;
+        String proxyUser = null;
+        String proxyPassword = null;
+        String proxyDomain = null;
+        String proxyAuthToken = null;
+        String proxySslType = "auto";
+        String proxyExceptions = null;
+        String firewallPassword = null;
+        int firewallPort = 0;
+        String firewallServer = null;
+        String firewallType = null;
+        String firewallUser = null;
+        public RequestConfig(HttpHeaderSet b)
+        {
+            this.Configure(b);
+        }
+        public RequestConfig()
+        {
+        }
+        public void Configure(HttpHeaderSet b) {
+            try
+            {
+                {
+                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("followredirects"), true);
+                    String urlValue;
+                    String currentUrl = targetUrl;
+                    if (currentUrl == null) {
+                        if (!String.IsNullOrEmpty(urlValue = GetUrl(b))) {
+                            SetTargetUrl(urlValue);
+                        }
+                    }
+                    connectionPoolKey = b.bb("connectionpoolkey");
+                    SetUserAgent(b.bb("useragent"));
+                    ApplyHeadersAndCookies(b);
+                    ApplyTransferSettings(b);
+                    ApplyAuthSettings(b);
+                    ApplyLoggingSettings(b);
+                    ApplyBodySettings(b);
+                    SetTimeout(GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("timeout"), timeout));
+                    ApplyProxySettings(b);
+                    ApplyFirewallSettings(b);
+                    ApplyInternalConfig(b);
+                }
+            }
+            catch (Exception e)
+            {
+                throw new HttpTestException(GoogleCalendarProvider.ConnectionStringUtil.On(e));
+            }
+        }
+        void ApplyHeadersAndCookies(HttpHeaderSet b)
+        {
+            int i2;
+            if (b.bE("header:name") > 0)
+            {
+                int nameCt = b.bE("header:name");
+                int valueCt = b.bE("header:value");
+                int hdrCnt = (nameCt < valueCt ? nameCt : valueCt);
+				
+                for (int i = 0; i < hdrCnt; i++)
+                {
+                    SetExtraValue(b.sy("header:name", i), b.sy("header:value", i));
+                }
+            }
+			
+            i2 = b.bE("cookiename");
+            i2 = (i2 < b.bE("cookievalue") ? b.bE("cookievalue") : i2);
+            for (int i = 0; i < i2; i++)
+            {
+                AddFormField(b.sy("cookiename", i), b.sy("cookievalue", i));
+            }
+        }
+        void ApplyTransferSettings(HttpHeaderSet b)
+        {
+            SetSslCert(b.bb("sslcert"));
+            SetLocalHost(b.bb("localhost"));
+            SetSslClientCert(b.bb("SSLClientCert"));
+            SetSslClientCertPassword(b.bb("SSLClientCertPassword"));
+            SetSslClientCertSubject(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("SSLClientCertSubject")) ? "*" : b.bb("SSLClientCertSubject"));
+            SetSslClientCertType(b.bb("SSLClientCertType"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("contenttype"))))
+                SetContentType(b.bb("contenttype"));
+            SetHttpVersion(b.bb(""));
+            SetTransferDataLimit(b.bb("TransferDataLimit"));
+            SetIfModifiedSince(b.bb("ifmodifiedsince"));
+            SetFollowRedirects(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("followredirects"), followRedirects));
+            SetAcceptHeader(b.bb("accept"));
+            SetReferer(b.bb("referer"));
+            SetLocalFile(b.bb("localfile"));
+            SetContentEncoding(b.bb("contentencoding"));
+            SetHttpInBufferSize(GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("HttpInBufferSize"), httpInBufferSize));
+        }
+        void ApplyAuthSettings(HttpHeaderSet b)
+        {
+            SetUser(b.bb("user"));
+            SetPassword(b.bb("password"));
+            SetUserDomain(b.bb(""));
+            SetAuthType(b.bb("authentication"));
+            SetKerberosSpn(b.bb("kerberosspn"));
+            SetKerberosRealm(b.bb("kerberosrealm"));
+            SetKerberosKdc(b.bb("kerberoskdc"));
+            SetKerberosToken(b.bb("kerberostoken"));
+            SetKerberosKeytabFile(b.bb("kerberosKeytabFile"));
+        }
+        void ApplyLoggingSettings(HttpHeaderSet b)
+        {
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md("verbosity")))
+            {
+                SetLogFile(b.bb("logfile"));
+                SetVerbosity(b.bb("verbosity"));
+                SetHideRequest(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("hidingrequest"), false));
+                SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("hidingreponse"), false));
+                this.SetConnectionId(b.bb("connectionid"));
+                String sensitiveParams;
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(sensitiveParams = b.bb("sensitiveurlparams")))) {
+                    SetSensitiveParams(sensitiveParams);
+                    if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.WJ(this.userDomain, "basic")) {
+                        sensitiveHeaders.Add("Authorization");
+                    }
+                }
+            }
+        }
+        void ApplyBodySettings(HttpHeaderSet b)
+        {
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("attachfile"))))
+                SetBodyFile(b.bb("attachfile"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("charset"))))
+                this.SetCharset(b.bb("charset"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retryoncommonerror"))))
+                SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("retryoncommonerror"), true));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("platformerrors"))))
+            {
+                String[] strs = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("platformerrors"), true);
+                platformErrors = new String[strs.Length];
+                for (int i = 0; i < platformErrors.Length; i++)
+                {
+                    platformErrors[i] = strs[i];
+                }
+            }
+            ApplyRetrySettings(b);
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("encodingsensitivepostdata"))))
+                SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("encodingsensitivepostdata"), false));
+            this.postData = b.bb("");
+            isByteData = GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("__httpTestFileIsByteData"), isByteData);
+            {
+                String testFile;
+                String testRules;
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(testFile = b.bb(""))))
+                    expectations = ParseExpectations(testFile, testRules = b.bb(""));
+            }
+        }
+        static ExpectedResponse ParseExpectations(String str, String str2)
+        {
+            String trText = null;
+            ExpectedResponse testRules = new ExpectedResponse();
+            bool isTrFile = new ContentDetector(str).L();
+            if (isTrFile)
+            {
+                trText = GoogleCalendarProvider.ConnectionStringUtil.H(str, "utf-8");
+            }
+            testRules.lineSeparator = "\r\n";
+            if (isTrFile && trText.IndexOf("\r\n") <= -1 && trText.IndexOf("\n") > -1)
+            {
+                testRules.lineSeparator = "\n";
+            }
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(trText)))
+            {
+                testRules.expectedLineCount = GoogleCalendarProvider.ConnectionStringUtil.Ip(trText, testRules.lineSeparator).Length + 3;
+            }
+            else
+                testRules.expectedLineCount = 1;
+            testRules.testFile = str;
+            if (GoogleCalendarProvider.ConnectionStringUtil.md(str2))
+            {
+                testRules.hasRequestLines = testRules.hasResponseLines = true;
+                return testRules;
+            }
+            String[] strings = GoogleCalendarProvider.ConnectionStringUtil.Ip(str2, ",");
+            for (int i = 0; i < strings.Length; i++)
+            {
+                if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "statuscode"))
+                    testRules.hasStatusCode = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "requestheaders"))
+                    testRules.hasRequestHeaders = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "responseheaders"))
+                    testRules.hasResponseHeaders = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "requestlines"))
+                    testRules.hasRequestLines = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "responselines"))
+                    testRules.hasResponseLines = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "validateurl"))
+                    testRules.validateUrl = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "validatehttpmethod"))
+                    testRules.validateHttpMethod = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "ignoreorder"))
+                    testRules.ignoreOrder = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "caseinsensitive"))
+                    testRules.caseSensitive = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "encoderequest"))
+                    testRules.encodeRequest = true;
+                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "encoderesponse"))
+                    testRules.encodeResponse = true;
+            }
+            return testRules;
+        }
+        void ApplyProxySettings(HttpHeaderSet b)
+        {
+            proxyServer = b.bb("proxy_server");
+            proxyAuto = b.bb("proxy_auto");
+            proxyPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("proxy_port"), 0);
+            proxyUser = b.bb("proxy_user");
+            proxyPassword = b.bb("proxy_password");
+            String sslType = b.bb("proxy_ssltype");
+            if (sslType != null)
+            {
+                proxySslType = b.bb("proxy_ssltype");
+            }
+            proxyAuthToken = b.bb("proxy_authtoken");
+            proxyDomain = b.bb("");
+            proxyExceptions = b.bb("proxy_exceptions");
+        }
+        void ApplyFirewallSettings(HttpHeaderSet b)
+        {
+            firewallServer = b.bb("firewall_server");
+            firewallPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("firewall_port"), 0);
+            firewallUser = b.bb("firewall_user");
+            firewallPassword = b.bb("firewall_password");
+            firewallType = GoogleCalendarProvider.ConnectionStringUtil.Wu(b.bb("firewall_type"), "");
+        }
+        void ApplyInternalConfig(HttpHeaderSet b)
+        {
+            {
+                {
+                    if (b.bE("internalconfig") > 0)
+                    {
+                        int strCt;
+                        if ((strCt = b.bE("internalconfig")) > 0)
+                        {
+                            for (int i = 0; i < strCt; i++)
+                            {
+                                this.AddConfigLine(b.sy("internalconfig", i));
+                            }
+                        }
+                    }
+                    {
+                        String recFile = b.bb("recordtofile");
+                        if (!(GoogleCalendarProvider.ConnectionStringUtil.md(recFile)))
+                        {
+                            this.AddConfigLine("RecordToFile=\"" + recFile + "\"");
+                        }
+                    }
+                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UseInternalSecurityAPI"), false))
+                    {
+                        this.AddConfigLine("UseInternalSecurityAPI=true");
+                    }
+                    else if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UseManagedSecurityAPI"), false))
+                    {
+                        this.AddConfigLine("UseManagedSecurityAPI=true");
+                    }
+                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UsePlatformHTTP"), false))
+                    {
+                        this.AddConfigLine("UsePlatformHTTPClient=true");
+                    }
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("SSLEnabledProtocols"))))
+                    {
+                        this.AddConfigLine("SSLEnabledProtocols=" + b.bb("SSLEnabledProtocols"));
+                    }
+                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("PreAuthenticate"), false))
+                    {
+                        this.AddConfigLine("PreAuthenticate=true");
+                    }
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("PostDataAfterNegotiate"))))
+                    {
+                        this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("PostDataAfterNegotiate"), true));
+                    }
+                    this.AddConfigLine("AlwaysFireStartTransfer=" + GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("AlwaysFireStartTransfer"), true));
+                }
+            }
+        }
+        public String GetAcceptHeader()
+        {
+            return acceptHeader;
+        }
+        public void SetAcceptHeader(String str)
+        {
+            acceptHeader = str;
+        }
+        public ContentStream GetBodyStream()
+        {
+            return bodyStream;
+        }
+        public void SetBodyFile(String filename)
+        {
+            try
+            {
+                SetBodyStream(new FileContentStream(filename));
+            }
+            catch (Exception e)
+            {
+                throw new HttpTestException("Unable to open the file.");
+            }
+        }
+        public void SetBodyStream(Stream stream)
+        {
+            if (stream != null)
+            {
+                bodyStream = (ContentStream)stream;
+            }
+        }
+        public String GetUserDomain()
+        {
+            return userDomain;
+        }
+        public void SetUserDomain(String s)
+        {
+            userDomain = s;
+        }
+        public String GetAuthType()
+        {
+            return authType;
+        }
+        public void SetAuthType(String s)
+        {
+            authType = s;
+        }
+        public String GetCharset()
+        {
+            return charset;
+        }
+        public void SetCharset(String s)
+        {
+            charset = s;
+        }
+        public KeyedRows<String, String> GetFormFields()
+        {
+            return formFields;
+        }
+        public void AddFormField(String str, String str2)
+        {
+            formFields.x(str, str2);
+        }
+        public IList<String> GetConfigLines()
+        {
+            return configLines;
+        }
+        public void AddConfigLine(String str)
+        {
+            configLines.Add(str);
+        }
+        public String GetConnectionId()
+        {
+            return connectionId;
+        }
+        public void SetConnectionId(String s)
+        {
+            connectionId = s;
+        }
+        public String GetConnectionPoolKey()
+        {
+            return connectionPoolKey;
+        }
+        public String GetContentEncoding()
+        {
+            return contentEncoding;
+        }
+        public void SetContentEncoding(String s)
+        {
+            contentEncoding = s;
+        }
+        public String GetContentType()
+        {
+            return contentType;
+        }
+        public void SetContentType(String s)
+        {
+            contentType = s;
+        }
+        public bool GetEncodeSensitivePostData()
+        {
+            return encodeSensitivePostData;
+        }
+        public void SetEncodeSensitivePostData(bool b)
+        {
+            encodeSensitivePostData = b;
+        }
+        public void ApplyRetrySettings(HttpHeaderSet b)
+        {
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retrystatuscodes"))))
+            {
+                String[] vals = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("retrystatuscodes"), true);
+                retryStatusCodes = new int[vals.Length];
+                for (int i = 0; i < vals.Length; i++)
+                {
+                    retryStatusCodes[i] = GoogleCalendarProvider.ConnectionStringUtil.mf(vals[i]);
+                }
+            }
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("errormessageencoding"))))
+                SetErrorMessageEncoding(b.bb("errormessageencoding"));
+            int vals2;
+            if ((vals2 = b.bE("errorcodepath")) > 0)
+            {
+                for (int i = 0; i < vals2; i++)
+                {
+                    errorCodePaths.Add(b.sy("errorcodepath", i));
+                }
+            }
+            if ((vals2 = b.bE("errormessagepath")) > 0)
+            {
+                for (int i = 0; i < vals2; i++)
+                {
+                    errorMessagePaths.Add(b.sy("errormessagepath", i));
+                }
+            }
+            if ((vals2 = b.bE("errorretrypath")) > 0)
+            {
+                String retryMatcht = "EQUALS";
+                if (!GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.WJ(b.bb("retrymatch"), "CONTAINS"))
+                {
+                    retryMatcht = "CONTAINS";
+                }
+                for (int i = 0; i < vals2; i++)
+                {
+                    RetryRule retryort = new RetryRule("");
+                    retryort.M(b.sy("errorretrypath", i));
+                    retryort.I(b.sy("errorretryvalue", i));
+                    if (b.bE("errormaxreqretries") > i)
+                    {
+                        retryort.B(GoogleCalendarProvider.ConnectionStringUtil.WM(b.sy("errormaxreqretries", i), -1));
+                    }
+                    if (b.bE("errorretrywaittime") > i)
+                    {
+                        retryort.Q(GoogleCalendarProvider.ConnectionStringUtil.WM(b.sy("errorretrywaittime", i), -1));
+                    }
+                    retryort.S(retryMatcht);
+                    retryRules.Add(retryort);
+                }
+            }
+        }
+        public RecordList<String> GetErrorCodePaths()
+        {
+            return errorCodePaths;
+        }
+        public String GetErrorMessageEncoding()
+        {
+            return errorMessageEncoding;
+        }
+        public void SetErrorMessageEncoding(String s)
+        {
+            errorMessageEncoding = s;
+        }
+        public RecordList<String> GetErrorMessagePaths()
+        {
+            return errorMessagePaths;
+        }
+        public String GetFirewallPassword()
+        {
+            return firewallPassword;
+        }
+        public int GetFirewallPort()
+        {
+            return firewallPort;
+        }
+        public String GetFirewallServer()
+        {
+            return firewallServer;
+        }
+        public String GetFirewallType()
+        {
+            return firewallType;
+        }
+        public String GetFirewallUser()
+        {
+            return firewallUser;
+        }
+        public ObjectDictionary GetExtraValues()
+        {
+            return extraValues;
+        }
+        public String GetExtraValue(String str)
+        {
+            if (extraValues.ContainsKey(str))
+            {
+                return (String)extraValues.M(str);
+            }
+            return null;
+        }
+        public void SetExtraValue(String str, String str2)
+        {
+            extraValues.H(str, str2);
+        }
+        public bool GetFollowRedirects()
+        {
+            return followRedirects;
+        }
+        public void SetFollowRedirects(bool b)
+        {
+            followRedirects = b;
+        }
+        public bool GetHideRequest()
+        {
+            return hideRequest;
+        }
+        public void SetHideRequest(bool b)
+        {
+            hideRequest = b;
+        }
+        public bool GetHideResponse()
+        {
+            return hideResponse;
+        }
+        public void SetHideResponse(bool b)
+        {
+            hideResponse = b;
+        }
+        public String GetPostData()
+        {
+            return postData;
+        }
+        public bool GetIsByteData()
+        {
+            return isByteData;
+        }
+        public String GetHttpVersion()
+        {
+            return httpVersion;
+        }
+        public void SetHttpVersion(String s)
+        {
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(s)))
+            {
+                String sv;
+                if ((sv = s).Equals("1.0") || sv.Equals("1"))
+                {
+                    httpVersion = "1.0";
+                }
+                else if (sv.Equals("1.1"))
+                {
+                    httpVersion = "1.1";
+                }
+                else if (sv.Equals("2.0"))
+                {
+                    httpVersion = "2.0";
+                }
+                else
+                    throw new HttpTestException("Unknown HTTP Protocol version: " + s);
+            }
+            else
+                httpVersion = "1.1";
+        }
+        public String GetIfModifiedSince()
+        {
+            return ifModifiedSince;
+        }
+        public void SetIfModifiedSince(String s)
+        {
+            ifModifiedSince = s;
+        }
+        public String GetKerberosSpn()
+        {
+            return kerberosSpn;
+        }
+        public void SetKerberosSpn(String s)
+        {
+            kerberosSpn = s;
+        }
+        public String GetKerberosRealm()
+        {
+            return kerberosRealm;
+        }
+        public void SetKerberosRealm(String s)
+        {
+            kerberosRealm = s;
+        }
+        public String GetKerberosKdc()
+        {
+            return kerberosKdc;
+        }
+        public void SetKerberosKdc(String s)
+        {
+            kerberosKdc = s;
+        }
+        public String GetKerberosToken()
+        {
+            return kerberosToken;
+        }
+        public void SetKerberosToken(String s)
+        {
+            kerberosToken = s;
+        }
+        public String GetKerberosKeytabFile()
+        {
+            return kerberosKeytabFile;
+        }
+        public void SetKerberosKeytabFile(String s)
+        {
+            kerberosKeytabFile = s;
+        }
+        public String GetLocalFile()
+        {
+            return localFile;
+        }
+        public void SetLocalFile(String s)
+        {
+            localFile = s;
+        }
+        public String GetLocalHost()
+        {
+            return localHost;
+        }
+        public void SetLocalHost(String s)
+        {
+            localHost = s;
+        }
+        public String GetLogFile()
+        {
+            return logFile;
+        }
+        public void SetLogFile(String s)
+        {
+            logFile = s;
+        }
+        public ExpectedResponse GetExpectations()
+        {
+            return expectations;
+        }
+        public String GetPassword()
+        {
+            return password;
+        }
+        public void SetPassword(String s)
+        {
+            password = s;
+        }
+        public String GetProxyAuto()
+        {
+            return proxyAuto;
+        }
+        public String GetProxyDomain()
+        {
+            return proxyDomain;
+        }
+        public String GetProxyAuthToken()
+        {
+            return proxyAuthToken;
+        }
+        public String GetProxyExceptions()
+        {
+            return proxyExceptions;
+        }
+        public String GetProxyPassword()
+        {
+            return proxyPassword;
+        }
+        public int GetProxyPort()
+        {
+            return proxyPort;
+        }
+        public String GetProxyServer()
+        {
+            return proxyServer;
+        }
+        public String GetProxySslType()
+        {
+            return proxySslType;
+        }
+        public String GetProxyUser()
+        {
+            return proxyUser;
+        }
+        public String GetReferer()
+        {
+            return referer;
+        }
+        public void SetReferer(String s)
+        {
+            referer = s;
+        }
+        public bool GetRetryOnCommonError()
+        {
+            return retryOnCommonError;
+        }
+        public void SetRetryOnCommonError(bool b)
+        {
+            retryOnCommonError = b;
+        }
+        public RecordList<RetryRule> GetRetryRules()
+        {
+            return retryRules;
+        }
+        public String[] GetPlatformErrors()
+        {
+            return platformErrors;
+        }
+        public int[] GetRetryStatusCodes()
+        {
+            return retryStatusCodes;
+        }
+        public void SetSensitiveParams(String s)
+        {
+            sensitiveHeaders = GoogleCalendarProvider.ConnectionStringUtil.Om(GoogleCalendarProvider.ConnectionStringUtil.II(s, true));
+        }
+        public SimpleList<String> GetSensitiveHeaders()
+        {
+            return sensitiveHeaders;
+        }
+        public String GetSslCert()
+        {
+            return sslCert;
+        }
+        public void SetSslCert(String s)
+        {
+            sslCert = s;
+        }
+        public String GetSslClientCert()
+        {
+            return sslClientCert;
+        }
+        public void SetSslClientCert(String s)
+        {
+            sslClientCert = s;
+        }
+        public String GetSslClientCertPassword()
+        {
+            return sslClientCertPassword;
+        }
+        public void SetSslClientCertPassword(String s)
+        {
+            sslClientCertPassword = s;
+        }
+        public String GetSslClientCertSubject()
+        {
+            return sslClientCertSubject;
+        }
+        public void SetSslClientCertSubject(String s)
+        {
+            sslClientCertSubject = s;
+        }
+        public String GetSslClientCertType()
+        {
+            return sslClientCertType;
+        }
+        public void SetSslClientCertType(String s)
+        {
+            sslClientCertType = s;
+        }
+        public int GetTransferDataLimit()
+        {
+            return transferDataLimit;
+        }
+        public void SetTransferDataLimit(String s)
+        {
+            SetTransferDataLimitValue(GoogleCalendarProvider.ConnectionStringUtil.WM(s, transferDataLimit));
+        }
+        public void SetTransferDataLimitValue(int i)
+        {
+            transferDataLimit = i;
+        }
+        public int GetHttpInBufferSize()
+        {
+            return httpInBufferSize;
+        }
+        public void SetHttpInBufferSize(int i)
+        {
+            httpInBufferSize = i;
+        }
+        public int GetTimeout()
+        {
+            return timeout;
+        }
+        public void SetTimeout(int i)
+        {
+            timeout = i;
+        }
+        public String GetTargetUrl()
+        {
+            return targetUrl;
+        }
+        public void SetTargetUrl(String s)
+        {
+            targetUrl = s;
+        }
+        public String GetUser()
+        {
+            return user;
+        }
+        public void SetUser(String s)
+        {
+            user = s;
+        }
+        public String GetUserAgent()
+        {
+            return userAgent;
+        }
+        public void SetUserAgent(String s)
+        {
+            userAgent = s;
+        }
+        public bool GetPersistConnection()
+        {
+            return persistConnection;
+        }
+        public int GetVerbosity()
+        {
+            return verbosity;
+        }
+        public void SetVerbosity(String s)
+        {
+            verbosity = GoogleCalendarProvider.ConnectionStringUtil.WM(s, 1);
+        }
+        String GetUrl(HttpHeaderSet b)
+        {
+            {
+                {
+                    String url = b.bb("url");
+                    if ((url != null) && !(url.ToLower().StartsWith("http://") || url.ToLower().StartsWith("https://")))
+                    {
+                        throw ErrorFactory.F("HttpException", "The url must begin with http:// or https://", new object[0]);
+                    }
+                    return url;
+                }
+            }
+        }
+    }
+    internal class ExpectedResponse
+    {
+        public bool hasStatusCode = false;
+        public bool hasResponseHeaders = false;
+        public bool hasRequestHeaders = false;
+        public bool hasResponseLines = false;
+        public bool hasRequestLines = false;
+        public bool validateUrl = false;
+        public bool validateHttpMethod = false;
+        public bool caseSensitive = false;
+        public bool ignoreOrder = false;
+        public bool encodeRequest = false;
+        public bool encodeResponse = false;
+        public String lineSeparator = null;
+        public int expectedLineCount;
+        public String testFile = null;
+        public OptionSet options = new OptionSet();
+        public String headerFilter = null;
+        public String bodyFilter = null;
+        public String urlFilter = null;
+        public override String ToString()
+        {
+            TextBuffer a = new TextBuffer();
+            if (hasStatusCode)
+            {
+                a.Eh("StatusCode");
+            }
+            if (hasRequestHeaders)
+            {
+                AppendSeparator(a);
+                a.Eh("RequestHeaders");
+            }
+            if (hasResponseHeaders)
+            {
+                AppendSeparator(a);
+                a.Eh("ResponseHeaders");
+            }
+            if (hasRequestLines)
+            {
+                AppendSeparator(a);
+                a.Eh("RequestLines");
+            }
+            if (hasResponseLines)
+            {
+                AppendSeparator(a);
+                a.Eh("ResponseLines");
+            }
+            if (validateUrl)
+            {
+                AppendSeparator(a);
+                a.Eh("ValidateUrl");
+            }
+            if (validateHttpMethod)
+            {
+                AppendSeparator(a);
+                a.Eh("ValidateHttpMethod");
+            }
+            if (ignoreOrder)
+            {
+                AppendSeparator(a);
+                a.Eh("IgnoreOrder");
+            }
+            if (caseSensitive)
+            {
+                AppendSeparator(a);
+                a.Eh("CaseSensitive");
+            }
+            if (encodeRequest)
+            {
+                AppendSeparator(a);
+                a.Eh("EncoderRequest");
+            }
+            if (encodeResponse)
+            {
+                AppendSeparator(a);
+                a.Eh("EncoderResponse");
+            }
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(lineSeparator)))
+            {
+                AppendSeparator(a);
+                a.Eh("LineSeparator=").Eh(lineSeparator);
+            }
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(testFile)))
+            {
+                AppendSeparator(a);
+                a.Eh("HttpTestFile=").Eh(testFile);
+            }
+            return a.ToString();
+        }
+        void AppendSeparator(TextBuffer a)
+        {
+            if (a.J() > 0)
+            {
+                a.Eh(",");
+            }
+        }
+    }
+    internal class SessionHandle
+    {
+        String keepAliveKey;
+        long transferredBytes = 0;
+        int timeout;
+        private NativeConnection connection = null;
+        public SessionHandle(String keepAliveKey, int timeout)
+        {
+            this.keepAliveKey = keepAliveKey;
+            connection = new NativeConnection(null);
+            this.timeout = timeout;
+            if (this.keepAliveKey != null)
+            {
+                if (this.keepAliveKey.Length> 0)
+                {
+                    connection.YD("KeepAlive=True");
+                    connection.YD("PreserveConnection=true");
+                }
+            }
+        }
+        internal String GetHost()
+        {
+            return keepAliveKey;
+        }
+        internal long GetTransferredBytes()
+        {
+            return transferredBytes;
+        }
+        internal bool IsConnected()
+        {
+            bool flag;
+            if (connection.i() && connection.B())
+            {
+                flag = true;
+            }
+            else
+            {
+                flag = false;
+            }
+            return flag;
+        }
+        internal String GetServerInfo()
+        {
+            return connection.J();
+        }
+        public void Open(String url)
+        {
+            ApplyUrl(url);
+            connection.Yo(url);
+        }
+        public NativeConnection AttachAuth(AuthScheme response)
+        {
+            connection.w(response);
+            return connection;
+        }
+        public void Reset(long l)
+        {
+            if (l >= 0)
+            {
+                transferredBytes = l;
+            }
+            connection.w(null);
+            connection.YD("ResetTransferredData");
+            bool postNegotiate_orig_val = false;
+            for (
+				int i = 0;
+
+				i < connection.x() ;
+				++i)
+				{
+                if (connection.E(i).Equals("Persistent-Auth"))
+                {
+                    postNegotiate_orig_val = StringHelper2.f(connection.k(i), "true");
+                }
+            }
+            connection.G();
+            connection.K();
+            if (postNegotiate_orig_val)
+            {
+                connection.YD("PostDataAfterNegotiate=false");
+            }
+        }
+        internal void ClearTransferred()
+        {
+            Reset(0);
+        }
+        internal void Close()
+        {
+            connection.w(null);
+            connection.f(false);
+            connection.Dispose();
+        }
+        void ApplyUrl(String url)
+        {
+            Uri uri = new Uri(url);
+            connection.YX(uri.Host);
+            connection.YT(uri.Scheme);
+        }
+    }
+    internal class CertificateVerifier
+    {
+        protected internal CallbackList pendingCallbacks = new CallbackList();
+        protected internal HttpClientHelper verifySettings = null;
+        protected internal byte[] certificateData = null;
+        protected internal CallbackList trustedCallbacks = new CallbackList();
+        protected internal bool isEnabled = true;
+        public static void LogCertificateResult(String str, String str2, byte[] bArr, bool z)
+        {
+            try
+            {
+                TraceLogger log;
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.M(str)) != null))
+                {
+                    log.F(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
+                            new String[] { str2, GoogleCalendarProvider.ConnectionStringUtil.Qx(bArr), GoogleCalendarProvider.ConnectionStringUtil.mh(z) });
+                }
+            }
+            catch (Exception unused)
+            {//ignore all exceptions
+            }
+        }
+        public static void LogCertificateChain(String str, SimpleList<byte[]> arrayList, bool z)
+        {
+            try
+            {
+                TraceLogger log;
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.M(str)) != null && arrayList != null)
+                {
+                    TextBuffer stringBuffer = new TextBuffer();
+                    if (z)
+                    {
+                        stringBuffer.Eh("Server Certs:\r\n");
+                    }
+                    else
+                    {
+                        stringBuffer.Eh("Client Certs:\r\n");
+                    }
+                    for (int i = 0; i < arrayList.K(); i++)
+                    {
+                        if (z)
+                        {
+                            stringBuffer.Eh("Server Cert");
+                        }
+                        else
+                        {
+                            stringBuffer.Eh("Client Cert");
+                        }
+                        stringBuffer.Eh(GoogleCalendarProvider.ConnectionStringUtil.IE("{0}: [{1}]\r\n", new String[]{ i.ToString(), GoogleCalendarProvider.ConnectionStringUtil.Qx(arrayList.yO(i))}));
+                    }
+                    log.g(5, stringBuffer.ToString());
+                }
+            }
+            catch (Exception unused)
+            {//ignore all exceptions
+            }
+        }
+        public static bool VerifyFromSettings(HttpClientHelper vkz, byte[] bArr, bool z)
+        {
+            if (vkz == null)
+            {
+                return z;
+            }
+            String sslCertSetting = vkz.dC("sslcert");
+            String logFileSetting = vkz.dC("logfile");
+            return VerifyCertificate(sslCertSetting, logFileSetting, bArr, z);
+        }
+        public static bool VerifyCertificate(String sslCert, String logFile, byte[] serverCert, bool accepted)
+        {
+            bool result = false;
+            SimpleList<byte[]> serverCerts = null;
+            try
+            {
+                if (!(sslCert != null && sslCert.Length > 0 && !sslCert.ToLower().Equals("trusted")))
+                {
+                    LogCertificateResult(logFile, sslCert, serverCert, accepted);
+                    return accepted;
+                }
+                if (sslCert.Equals("*"))
+                {
+                    LogCertificateResult(logFile, sslCert, serverCert, true);
+                    return true;
+                }
+                CertificateCollector collector = new CertificateCollector();
+                ChainValidator parser = new ChainValidator(collector);
+                parser.S(9);
+                parser.b(serverCert);
+                parser.Q();
+                serverCerts = collector.GetCollectedCerts();
+                String fingerprints = sslCert.Replace(" ", "").Replace(":", "");
+                ChainValidator validator = new ChainValidator();
+                String[] entries;
+                if (fingerprints.IndexOf(";") > -1)
+                {
+                    entries = StringHelper2.w(fingerprints, ";");
+                }
+                else
+                {
+                    entries = new String[] { fingerprints };
+                }
+                foreach (String entry in entries)
+                {
+                    for (int i = 0; i < serverCerts.K(); i++)
+                    {
+                        validator.P();
+                        validator.v(serverCerts.yO(i));
+                        if (StringHelper2.f(entry, validator.F()) || StringHelper2.f(entry, validator.E()))
+                        {
+                            LogCertificateResult(logFile, sslCert, serverCert, true);
+                            return true;
+                        }
+                    }
+                }
+                if (sslCert.StartsWith("-----BEGIN RSA PUBLIC KEY-----"))
+                {
+                    CertificateCollector keyCollector = new CertificateCollector();
+                    validator.P();
+                    validator.o(keyCollector);
+                    validator.S(9);
+                    validator.zi(sslCert);
+                    validator.Q();
+                    SimpleList<byte[]> keys = keyCollector.GetCollectedCerts();
+                    for (int i = 0; i < serverCerts.K(); i++)
+                    {
+                        for (int j = 0; j < keys.K(); j++)
+                        {
+                            if (GoogleCalendarProvider.ConnectionStringUtil.MM(serverCerts.yO(i), keys.yO(j)))
+                            {
+                                LogCertificateResult(logFile, sslCert, serverCert, true);
+                                return true;
+                            }
+                        }
+                    }
+                }
+            }
+            catch (Exception)
+            {
+                result = false;
+            }
+            if (serverCerts != null)
+            {
+                LogCertificateChain(logFile, serverCerts, true);
+            }
+            return result;
+        }
+        protected virtual void OnVerifying(HttpClientHelper vkz)
+        {
+            return;
+        }
+        private sealed class CertificateCollector : CertificateSinkBase
+        {
+            private SimpleList<byte[]> collectedCerts;
+            public SimpleList<byte[]> GetCollectedCerts()
+            {
+                return collectedCerts;
+            }
+            public void OnChunk(byte[] data, String subject, String issuer, String fingerprint, int offset, int length)
+            {
+            }
+            public void OnCertificate(byte[] certData, String subject, String issuer, String fingerprint, bool trusted)
+            {
+                if (collectedCerts == null)
+                {
+                    collectedCerts = new SimpleList<byte[]>();
+                }
+                collectedCerts.Add(certData);
+            }
+            public void OnStatus(int code, String description)
+            {
+            }
+            public void OnError(String message, int code, String detail, int severity)
+            {
+            }
+            public void OnMessage(String message)
+            {
+            }
+        }
+    }
+}

@@ -1,0 +1,121 @@
+using System;
+using System.Data;
+using System.Data.Common;
+
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Add an entry to the ACL of Google Docs.
+	/// </summary>
+	internal class AclAddOperation : DocsServiceBase, IApiMethod
+	{
+		/// <summary>
+		/// Validates id and scope, posts a new ACL entry to the resource's ACL feed, and copies the
+		/// returned entry's fields to the output.
+		/// </summary>
+		public void Execute(IRequestContext l)
+		{
+			string s;
+			string uri;
+			string id;
+			string scope;
+			string type;
+			string role;
+			bool sendemails;
+			string scopetype;
+			RssDataQuery xpath;
+			
+			if(ErrorContext.s())
+			{
+				ErrorContext.OU(l, null);
+			}
+			agt = l;
+			// The token is fetched before the inputs are checked, so a missing id or scope still
+			// costs an authentication step.
+			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
+			uri = DocsServiceBase.DefaultFeedUrl;
+			id = l.HY("id");
+			scope = l.HY("scope");
+			type = l.HY("type");
+			role = l.HY("role");
+			sendemails = ErrorContext.Ys(l.HY("sendemails"), true);
+			if( (ErrorContext.fY(id))  ||  (ErrorContext.fY(scope)) )
+				throw ErrorFactory2.j("DocsACLAddException", "The Id and scope must be specified.");
+			
+			// Null role or type becomes an empty string before lowercasing, so ToLower never sees
+			// null; the defaults listed in the description are not applied here.
+			scopetype = BuildAclEntryXml(ErrorContext.YI(role, "").ToLower(), scope, ErrorContext.YI(type, "").ToLower());
+			// The id is cut at its last slash; for an input with no slash, LastIndexOf returns -1
+			// and the result depends on how StringHelper.L handles that.
+			string parentid = StringHelper.L(id, id.LastIndexOf("/"));
+			uri = uri + parentid + "/acl";
+			// The query string is appended last, after "/acl", so the feed path stays intact.
+			if(!sendemails)
+				uri = uri + "?send-notification-emails=false";
+				
+			// acl is still empty when the request throws, so the catch always wraps the original
+			// exception.
+			string acl = "";
+			try
+			{
+				acl = SendRequestWithVersion(GoogleServiceBase.InsertAction, scopetype, s, uri, "3.0");
+			}
+			catch (ApiException ex)
+			{
+				if(!ErrorContext.fY(acl))
+				{
+					throw new ParameterMissingException(acl);
+				}
+				else
+				{
+					throw new ParameterMissingException(ex);					
+				}
+			}
+
+			// parse the document we got in response
+			xpath = new RssDataQuery(l, acl);
+			
+			// now we parse the information we just added and store it to be returned as output
+			if(xpath.GetCurrentContent().Equals("entry"))
+			{
+				// The edit link href becomes the aclid; the delete and update operations take that
+				// value as their target.
+				l.ar("aclid", xpath.GetValue("/entry/link[@rel='edit']", "href"));
+				l.ar("updated", xpath.GetValue("/entry/updated", null));
+				l.ar("title", xpath.GetValue("/entry/title", null));
+				l.ar("role", xpath.GetValue("/entry/gAcl:role", "value"));
+				l.ar("scope", xpath.GetValue("/entry/gAcl:scope", "value"));
+				l.ar("type", xpath.GetValue("/entry/gAcl:scope", "type"));
+				
+				l.ar("success", "True");
+				l.aG(scope + " added success", null);
+			}
+		}
+
+		public string GetDescription()
+		{
+			var sbXml = new DescriptionBuilder();
+			sbXml.bH("<mirorel:info desc='Add an entry to the ACL of Google Docs.'>");
+			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.bH(GoogleServiceBase.EmailInputXml);
+			sbXml.bH(GoogleServiceBase.PasswordInputXml);
+			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.bH("<input name='id'          desc='The id of the documents, folder.' required='true' />");
+			sbXml.bH("<input name='scope'       desc='The scope name to be added. It should be a user, group or an entire domain.' required='true' />");
+			sbXml.bH("<input name='type'        desc='The scope type of the ACL entry.' values='user,group,domain,default' def='user' />");
+			sbXml.bH("<input name='role'        desc='The role of the ACL entry.' values='owner,writer,reader' def='reader' />");
+			sbXml.bH("<input name='sendemails'  desc='True to send notification emails to these users who added to this ACL.' />");
+			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.bH("<output name=aclid        desc='The id of the ACL entry.' />");
+			sbXml.bH("<output name=updated      desc='The updated time of the ACL entry.' />");
+			sbXml.bH("<output name=title        desc='The title of the ACL entry.' />");
+			sbXml.bH("<output name=role         desc='The role of the ACL entry.' />");
+			sbXml.bH("<output name=scope        desc='The scope of the ACL entry.' />");
+			sbXml.bH("<output name=success      desc='Indication that the operation was successfully completed.' />");
+			sbXml.bH("</mirorel:info>");
+			string sXml = sbXml.ToString();
+			return sXml;
+		}
+	}
+}

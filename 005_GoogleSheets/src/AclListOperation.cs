@@ -1,0 +1,101 @@
+using System;
+using System.Data;
+using System.Data.Common;
+
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Get all ACL entries of the ACL for a document, file, or collection.
+	/// </summary>
+	internal class AclListOperation : DocsServiceBase, IApiMethod
+	{
+		/// <summary>
+		/// Lists every entry of a resource's ACL feed, emitting one output row per entry.
+		/// </summary>
+		public void Execute(IRequestContext l)
+		{
+			string s;
+			string uri;
+			string id;
+			string acl;
+			RssDataQuery xpath;
+			string nodePath;
+			int length;
+			int i;
+			if(ErrorContext.s())
+			{
+				ErrorContext.OU(l, null);
+			}
+			agt = l;
+			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
+			uri = DocsServiceBase.DefaultFeedUrl;
+			id = l.HY("id");
+			if(ErrorContext.fY(id))
+				throw ErrorFactory2.j("DocsACLListException", "The Id must be specified.");
+			
+			// we need just the resource id for the feed
+			string parentId = StringHelper.L(id, id.LastIndexOf("/"));
+			
+			uri = uri + parentId + "/acl";
+			// use GET
+			acl = "";
+			try
+			{
+				acl = SendRequestWithVersion(GoogleServiceBase.GetAction, null, s, uri, "3.0");
+			}
+			catch (ApiException ex)
+			{
+				if(!ErrorContext.fY(acl))
+				{
+					throw new ParameterMissingException(acl);
+				}
+				else
+				{
+					throw new ParameterMissingException(ex);					
+				}
+			}
+
+			// parse results
+			xpath = new RssDataQuery(l, acl);
+			
+			nodePath = "/feed/entry";
+			// XPath positions are 1-based, so the loop runs from 1 to the count inclusive; an
+			// empty feed emits no rows.
+			length = xpath.CountPaths(nodePath);
+			for(i=1; i<=length; i++)
+			{
+				// Each set of values is attached to entry i before aG closes that row, so all six
+				// outputs must be set ahead of it.
+				l.ar("aclid", xpath.GetValue(nodePath + "[" + i + "]" + "/link[@rel='edit']", "href"));
+				l.ar("updated", xpath.GetValue(nodePath + "[" + i + "]" + "/updated", null));
+				l.ar("title", xpath.GetValue(nodePath + "[" + i + "]" + "/title", null));
+				l.ar("role", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:role", "value"));
+				l.ar("scope", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "value"));
+				l.ar("type", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "type"));
+				l.aG("Item #" + i, null);
+			}
+		}
+
+		public string GetDescription()
+		{
+			var sbXml = new DescriptionBuilder();
+			sbXml.bH("<mirorel:info desc='Get all ACL entries of the ACL for a document, file, or collection.'>");
+			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
+			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);
+			sbXml.bH(GoogleServiceBase.EmailInputXml);
+			sbXml.bH(GoogleServiceBase.PasswordInputXml);
+			sbXml.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+			sbXml.bH("<input name='id'          desc='The id of the documents, folder.' required='true' />");
+			sbXml.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+			sbXml.bH("<output name=aclid        desc='The id of the ACL entry.' />");
+			sbXml.bH("<output name=updated      desc='The updated time of the ACL entry.' />");
+			sbXml.bH("<output name=title        desc='The title of the ACL entry.' />");
+			sbXml.bH("<output name=role         desc='The role of the ACL entry.' />");
+			sbXml.bH("<output name=scope        desc='The scope of the ACL entry.' />");
+			sbXml.bH("<output name=type         desc='The scope type of the ACL entry.' />");
+			sbXml.bH("</mirorel:info>");
+			string sXml = sbXml.ToString();
+			return sXml;
+		}
+	}
+}

@@ -1,0 +1,91 @@
+using System;
+
+namespace GoogleSheets{
+internal class AddRow: GoogleSheetsBase, IApiMethod{
+public void Run(IRequestContext context){
+	
+if(ErrorContext.s()) ErrorContext.OU( context, null);
+	
+Config =context;
+string authToken = base.GetAuthToken(context, ServiceName);
+string feedUrl = "";
+string id = context.HY("id");
+string name = context.HY("name");
+string sheetName = context.HY("sheetname");
+string listFeed = context.HY("listfeed");
+string feedLink = context.HY("feedlink");
+	
+// Target precedence: an explicit listfeed first, then a worksheet id, then a lookup by name or
+// feedlink together with sheetname.
+if(!ErrorContext.fY(listFeed)) feedUrl = listFeed;
+else if(! ErrorContext.fY(id)) feedUrl = id.Replace("/worksheets/", "/list/") + "/private/full";
+else {
+// A sheet name is always required for the lookup, together with either the spreadsheet name or a
+// feedlink.
+if(ErrorContext.fY(sheetName) || (ErrorContext.fY(name) && ErrorContext.fY(feedLink)))
+throw ErrorFactory2.j("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
+
+feedUrl = GetAuthToken(context, authToken); 
+if (ErrorContext.fY(feedUrl)) 
+throw ErrorFactory2.j("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+}
+
+JsonObjectMap values = new JsonObjectMap();
+
+string[] mapNames = context.lG().HM("map:*");
+bool allEmpty = true;
+for(int index = 0;index<mapNames.Length;index++) {
+
+	// The value of each map:* input names a column, lowercased to match list feed element names;
+	// "_id" is mapped to "id".
+	string column = context.HY(mapNames[index]).ToLower();
+	if(column.Equals("_id")) { column = "id";}
+	// Dropping the "map:" prefix (four characters) gives the name of the input that holds the
+	// value for that column.
+	string value = context.HY(mapNames[index].Substring(4));
+	if ( ! ErrorContext.fY(value)) allEmpty = false;	
+values.p(column, value);
+}
+
+// Adding the row is refused only when every mapped value is blank.
+if(allEmpty) throw ErrorFactory2.j("AddRowException", "You cannot insert a row of empty data into a spreadsheet.", new object[] {});
+string entryXml = BuildRowEntryXml(values);
+string response = this.SendRequestWithVersion(InsertAction, entryXml, authToken, feedUrl, "3.0");
+// Success is judged by an XML-prefixed reply; any other response text is raised as the error.
+if(response.StartsWith("<?xml")){
+	RssDataQuery query=null;
+	query = new RssDataQuery( context, response);
+	// The edit link of the new row is returned so the row can be updated or deleted later.
+	context.ar("rowlink", query.GetValue("/entry/link[@rel='edit']","href"));
+	context.ar("success", "true");
+	context.aG("Row added.", null);
+}
+else throw new ParameterMissingException(response);
+}
+
+
+public string GetManifest(){
+DescriptionBuilder builder  = new DescriptionBuilder();
+builder.bH("<mirorel:info desc='Add a new row to a Google worksheet. Note that this only works with worksheets containing column headers.'>");
+builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
+builder.bH(GoogleServiceBase.AuthTokenInputXml);
+builder.bH(GoogleServiceBase.EmailInputXml);
+builder.bH(GoogleServiceBase.PasswordInputXml);
+builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.bH("<input name=name         desc='The spreadsheet name. Required if id and listfeed are not specified.' />");
+builder.bH("<input name=sheetname    desc='The worksheet name. Required if id and listfeed are not specified.' default='sheet1' />");
+builder.bH("<input name=id           desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or listfeed are required.'/>");
+builder.bH("<input name=listfeed     desc='The listfeed of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the listfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
+builder.bH("<input name=map:*        desc='The column values to add.' required=true />");
+builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.bH("<output name=rowlink     desc='The link for the new row. This can be used for updating/deleting the row.'/>");
+builder.bH("<output name=success     desc='Indicates the success of the operation.' />");
+builder.bH("</mirorel:info>");
+string manifest = builder.ToString();
+return manifest;
+}
+
+public static string OperationName = "sheetaddrow";
+
+}//cls
+}//NAM

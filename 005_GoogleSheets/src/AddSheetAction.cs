@@ -1,0 +1,120 @@
+using System;
+
+namespace GoogleSheets {
+   ///
+   /// Summary description for AddSheetAction.
+   /// 
+   internal class AddSheetAction:IApiMethod, IDescribed	{
+      private IRequestContext OlEobj_caller;
+
+		
+      public string GetDescription() {	 string W=null;
+	return W;
+	}
+
+		 /// <summary>
+		 /// Builds one addSheet batchUpdate request from the context inputs and hands it to
+		 /// ResultStep; OnResponse reports the outcome once the call returns.
+		 /// </summary>
+		 public void Execute(IRequestContext olEContext) 	{ //main 
+         // Kept so OnResponse can write the result back to the same context.
+         OlEobj_caller = olEContext;
+		 JsonWriter ojDcxt = olEContext.lo();
+
+         ErrorContext.az(olEContext.lG(), ojDcxt, false);
+
+         string sTitle = olEContext.HY("title");
+         // The three flags always end up as "true" or "false", so these pairs are always emitted,
+         // while the optional numeric ones are left out when blank.
+         string sHideGridlines = ErrorContext.Ys(olEContext.HY("hideGridlines"), false) ? "true" : "false";
+         string sRDirection = ErrorContext.Ys(olEContext.HY("rightToLeft"), false) ? "true" : "false";
+         string sHidden = ErrorContext.Ys(olEContext.HY("hidden"), false) ? "true" : "false";
+
+         string sSpreadsheetId = olEContext.HY("spreadsheetid"); 
+         // SpreadsheetId is the only required input here; every other property is optional and is
+         // simply omitted from the body when empty.
+         if (ErrorContext.fY(sSpreadsheetId)) {
+            throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
+         }
+         string sSheetId = olEContext.HY("Sheetid");
+         // A value that does not parse becomes -1, so non-numeric text fails the same check as
+         // zero or a negative number.
+         if (!ErrorContext.fY(sSheetId) && ErrorContext.YD(sSheetId, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
+         }
+         string sIndex = olEContext.HY("index");
+         if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "Index");
+         }
+         string sRowCount = olEContext.HY("rowCount");
+         if (!ErrorContext.fY(sRowCount) && ErrorContext.YD(sRowCount, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "RowCount");
+         }
+         string sColumnCount = olEContext.HY("columnCount");
+         if (!ErrorContext.fY(sColumnCount) && ErrorContext.YD(sColumnCount, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "ColumnCount");
+         }
+         string sFrozenRowCount = olEContext.HY("frozenRowCount");
+         if (!ErrorContext.fY(sFrozenRowCount) && ErrorContext.YD(sFrozenRowCount, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenRowCount");
+         }
+         string sFrozenColumnCount = olEContext.HY("frozenColumnCount");
+         if (!ErrorContext.fY(sFrozenColumnCount) && ErrorContext.YD(sFrozenColumnCount, -1) <= 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenColumnCount");
+         }
+         string sSheetType = olEContext.HY("sheetType");
+         // Matching is done by StringHelper.K and the matched value is then written out as GRID or
+         // OBJECT; any other text is rejected.
+         if (!ErrorContext.fY(sSheetType)) {
+            if (StringHelper.K(sSheetType, "GRID")) {
+               sSheetType = "GRID";
+            } else if (StringHelper.K(sSheetType, "OBJECT")) {
+               sSheetType = "OBJECT";
+            }
+            else {
+              throw new ApiException("500", "SheetType parameter value must be GRID or OBJECT");
+            }
+         }
+
+         DescriptionBuilder sb = new DescriptionBuilder();
+         sb.bH("{\"requests\":[{\"addSheet\":{\"properties\":{");
+         sb.bH(SheetsFormatter.BuildJsonPair("title", sTitle, true));
+         sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
+         sb.bH(SheetsFormatter.BuildJsonPair("index", sIndex, false));
+         sb.bH(SheetsFormatter.BuildJsonPair("sheetType", sSheetType, true));
+         sb.bH(SheetsFormatter.BuildJsonPair("rightToLeft", sRDirection, true));
+         sb.bH(SheetsFormatter.BuildJsonPair("hidden", sHidden, true));
+         sb.bH("\"gridProperties\": {");
+         sb.bH(SheetsFormatter.BuildJsonPair("rowCount", sRowCount, false));
+         sb.bH(SheetsFormatter.BuildJsonPair("columnCount", sColumnCount, false));
+         sb.bH(SheetsFormatter.BuildJsonPair("frozenRowCount", sFrozenRowCount, false));
+         sb.bH(SheetsFormatter.BuildJsonPair("frozenColumnCount", sFrozenColumnCount, false));
+         // hideGridlines is never empty, so gridProperties always has at least one pair ending in
+         // a comma for the next line to strip.
+         sb.bH(SheetsFormatter.BuildJsonPair("hideGridlines", sHideGridlines, false));
+         // BuildJsonPair ends every pair with a comma; dropping the last character removes the
+         // final one so the object stays valid JSON.
+         sb.t(sb.K() - 1); //removes the extra comma
+         sb.bH("}");
+         // Closes properties, addSheet, the request element, the requests array and the root
+         // object.
+         sb.bH("}}}]}");
+
+         string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetId);
+         ojDcxt.YT("url", sEndpoint);
+         ojDcxt.YT("requesttype", "POST");
+         ojDcxt.YT("postdata", sb.ToString());
+         ojDcxt.YT("repeatelementxpath", "/json");
+
+         // The response is handled asynchronously through this object's OnResponse.
+         olEContext.xV(new ResultStep(), ojDcxt, this);
+      }
+
+      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+         // Clears whatever output the call produced, so only the Success flag is returned.
+         OlEobj_caller.lM().HJ("*");
+         OlEobj_caller.ar("Success", "true");
+         OlEobj_caller.le();
+      }
+   }
+}

@@ -1,0 +1,63 @@
+using System;
+
+namespace GoogleSheets{
+internal class AddWorksheet: GoogleSheetsBase, IApiMethod{
+public string GetManifest(){
+	DescriptionBuilder builder = new DescriptionBuilder();
+builder.bH("<mirorel:info desc='Add a worksheet to an exisitng Google spreadsheet.'>");
+builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+builder.bH(GoogleServiceBase.AuthTokenInputXml);
+builder.bH(GoogleServiceBase.EmailInputXml);
+builder.bH(GoogleServiceBase.PasswordInputXml);
+builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.bH("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+builder.bH("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+builder.bH("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+builder.bH("<input  name=numColumns desc='Indicates the number of columns to be created in the worksheet.' default='10'/>");
+builder.bH("<input  name=numRows    desc='Indicates the number of rows to be created in the worksheet. default='10'/>");
+builder.bH("<input  name=worksheet  desc='The name for the newly created worksheet.'/>");
+builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.bH("<output name=success    desc='Whether the operation was successful or not.' />");
+string manifest = builder.ToString();
+return  manifest;
+}
+
+public void Run(IRequestContext context){
+
+if(ErrorContext.s()) ErrorContext.OU( context , null);
+
+Config = context;
+string authToken = base.GetAuthToken(context, ServiceName);
+string feedUrl="";
+string feedLink = context.HY("feedlink");
+string id = context.HY("id");
+string name = context.HY("name");
+
+if( !ErrorContext.fY(feedLink) ) feedUrl = feedLink;
+else if(!ErrorContext.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+else if( !ErrorContext.fY(name)){
+	feedUrl = FindContentSource(context, authToken);
+	if (ErrorContext.fY(feedUrl)) 
+		throw ErrorFactory2.j("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+}
+else throw ErrorFactory2.j("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
+
+string rowCount = context.HY("numRows");
+string columnCount = context.HY("numColumns");
+string title = context.HY("worksheet");
+
+// A blank worksheet name leaves out the title element.
+string entryXml = BuildWorksheetXml(title,rowCount,columnCount);
+string response = this.SendRequestWithVersion(InsertAction, entryXml, authToken, feedUrl, "3.0");
+if(response.StartsWith("<?xml")){
+	RssDataQuery query = null;
+	query = new RssDataQuery( context, response);
+	context.ar("success", "true");
+	context.aG("Worksheet added.", null);
+}
+else throw new ParameterMissingException(response);
+}
+
+public static string OperationName = "sheetaddworksheet";
+}//cls
+}//NAM

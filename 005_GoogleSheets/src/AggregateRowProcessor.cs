@@ -1,0 +1,58 @@
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Fills columns from JSON held in another column, using the metadata value "source_field",
+	/// which is split on "_".
+	/// </summary>
+	internal class AggregateRowProcessor : RowProcessor
+	{
+		protected internal StringList2<string[]> aggregateColumns = new StringList2<string[]>();
+		internal ResultWriter aggregate;
+
+		public override void Initialize(IRequestContext a)
+		{
+            xVj stream = new xVj();
+			aggregate = new ResultWriter(stream.A());
+			aggregate.dd(false);
+			EvdeFen.Sql.ColumnInfo c;
+			string[] expr;
+			string str;
+			string objType;
+			EvdeFen.Sql.ColumnInfo[] oInfos = SqlApiHelpers.GetColumnSet(a, a.HY("TableName")).R();
+			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
+			{
+				c = oInfos[nIndex];
+				if (!ErrorContext.fY(c.GetExtraInfo("other:isInsideAggregate")))
+				{
+					// Only the first two parts are used, so the metadata needs at least one "_" or
+					// indexing fails.
+					expr = ErrorContext.KY(c.GetExtraInfo("other:isInsideAggregate"), "_");
+					str = expr[0];
+					objType = expr[1];
+					aggregateColumns.Add(new string[] { c.GetColumnName(), str, objType });
+				}
+			}
+		}
+
+		public override void ProcessRow(JsonWriter a)
+		{
+			for (int nIndex = 0; nIndex < aggregateColumns.m(); nIndex++)
+			{
+				string[] parent = aggregateColumns.K(nIndex);
+				if (!ErrorContext.fY(a.Hr(parent[1])))
+				{
+					// Each value is parsed on its own and the first parsed item supplies the
+					// field.
+					aggregate.A(a.Hr(parent[1]), "/json");
+					a.YT(parent[0], aggregate.s().ItemAt(0).Hr(parent[2]));
+				}
+			}
+		}
+
+		public override bool HasRows()
+		{
+			bool a = aggregateColumns.m() != 0;
+			return a;
+		}
+	}
+}

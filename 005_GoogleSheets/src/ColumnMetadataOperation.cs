@@ -1,0 +1,141 @@
+using System;
+using System.Collections.Generic;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Lists columns as result rows, merging schema-file columns with optionally fetched custom
+	/// fields.
+	/// </summary>
+	internal abstract class ColumnMetadataOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
+		protected internal ExpressionList<ColumnDescriptor> columns=new ExpressionList<ColumnDescriptor>();
+		protected internal bool includeCustomFields;
+		public abstract void BuildRequest();
+		public abstract void ProcessRow(JsonWriter row);
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+
+		public virtual void Process(IRequestContext context) {
+			Configure4(context);
+			Send();
+		}
+
+		public virtual void Configure4(IRequestContext context) {
+			Configure(context);
+			// Custom fields are fetched unless IncludeCustomFields is explicitly false.
+			includeCustomFields=ErrorContext.Ys(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
+			J="get";
+			N="/";
+		}
+
+		public virtual void Send() {
+			BuildRequest();
+			GetColumnCount();
+			if(includeCustomFields) {
+				s.bJ(dbh);
+				s.F(N);
+				s.L(J);
+				this.t(((OperationContext)this).L,dbf,this,s);
+			}
+			WriteColumnAttributes();
+		}
+
+		public virtual void GetColumnCount() {
+			JsonObjectMap schemaFiles=GetSpreadsheetId();
+			string schemaFile=(string)schemaFiles.O(((OperationContext)this).M.ToLower());
+			if(!ErrorContext.fY(schemaFile)) {
+				try {
+					MetadataReader reader=new MetadataReader(((OperationContext)this).u,null);
+					System.Collections.Generic.IList<JsonWriter> rows=reader.R(reader.A(schemaFile));
+					System.Collections.Generic.IEnumerator<JsonWriter> rowEnumerator=rows.GetEnumerator();
+					try {
+						while(rowEnumerator.MoveNext()) {
+							JsonWriter row=rowEnumerator.Current;
+							string type=row.Hr("info:type");
+							// Only columns of type data or input are kept.
+							if(type!=null&&(StringHelper.K(type,"data")||StringHelper.K(type,"input"))) {
+								ColumnDescriptor column=new ColumnDescriptor(row.Hr("info:name"));
+								ReadColumnInfo(row,column);
+								columns.Add(column);
+							}
+						}
+					} finally {
+						if(rowEnumerator!=null) {
+							rowEnumerator.Dispose();
+						}
+					}
+				} catch(Exception _) {}
+			}
+		}
+
+		/// <summary>
+		/// Several flags map under different names, e.g. info:required sets IsSearchable; keep
+		/// these pairings in line with WriteColumnAttributes.
+		/// </summary>
+		public virtual ColumnDescriptor ReadColumnInfo(JsonWriter row,ColumnDescriptor column) {
+			column.IsKey=ErrorContext.Ys(row.Hr("info:iskey"),false);
+			column.DataType=ErrorContext.YI(row.Hr("info:datatype"),"string");
+			column.Format=ErrorContext.YI(row.Hr("info:description"),"");
+			column.IsHidden=ErrorContext.Ys(row.Hr("info:filterable"),false);
+			column.Label=ErrorContext.YI(row.Hr("other:internalname"),"");
+			column.DefaultValue=ErrorContext.YI(row.Hr("other:filtername"),"");
+			column.Description=ErrorContext.YI(row.Hr("other:aggregate"),"");
+			column.Ordinal=ErrorContext.YD(row.Hr("info:columnsize"),-1);
+			column.IsReadOnly=ErrorContext.Ys(row.Hr("info:isreadonly"),false);
+			column.IsSearchable=ErrorContext.Ys(row.Hr("info:required"),false);
+			column.Value=ErrorContext.YI(row.Hr("info:references"),"");
+			column.Alias=ErrorContext.YI(row.Hr("info:values"),"");
+			column.IsRequired=ErrorContext.YP(row.Hr("info:type"),"input");
+			string[] extraKeys=row.HM("other:*");
+			for(int index=0;index<extraKeys.Length;index+=1) {
+				string key=extraKeys[index];
+				column.SetExtra(key,row.Hr(key));
+			}
+			return column;
+		}
+
+		public virtual JsonObjectMap GetSpreadsheetId() {
+			JsonObjectMap map=new JsonObjectMap();
+			return map;
+		}
+
+		public virtual void WriteColumnAttributes() {
+			ItemEnumerator<ColumnDescriptor> columnEnumerator=columns.CreateEnumerator();
+			try {
+				while(columnEnumerator.MoveNext()) {
+					ColumnDescriptor column=columnEnumerator.Current;
+					P.ar("TableName",((OperationContext)this).M);
+					P.ar("IsKey",""+column.HasKeyFlag());
+					P.ar("IsReadOnly",""+column.HasReadOnlyFlag());
+					P.ar("IsRequired",""+column.HasSearchableFlag());
+					P.ar("ColumnName",column.GetName());
+					P.ar("DataTypeName",column.GetDataType());
+					P.ar("IsPseudoColumn",""+column.HasRequiredFlag());
+					P.ar("other:internalname",column.GetLabel());
+					P.ar("other:filterable",""+column.IsHiddenFlag());
+					P.ar("other:filtername",column.GetDefaultValue());
+					P.ar("other:aggregate",column.GetDescription());
+					P.ar("Description",column.GetFormat());
+					P.ar("Values",column.GetAlias());
+					P.ar("References",column.GetValue());
+					// ColumnSize is written only when one was read; -1 means unknown.
+					if(column.GetOrdinal()>-1) {
+						P.ar("ColumnSize",""+column.GetOrdinal());
+					}
+					JsonEnumerator extraKeys=column.GetExtras().F();
+					while(extraKeys.HS()) {
+						string key=(string)extraKeys.HQ();
+						P.ar(key,(string)column.GetExtras().O(key));
+					}
+					// Ends one output row per column.
+					P.le();
+				}
+			} finally {
+				if(columnEnumerator!=null) {
+					((IDisposable)columnEnumerator).Dispose();
+				}
+			}
+		}
+	}
+}

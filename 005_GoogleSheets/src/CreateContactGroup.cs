@@ -1,0 +1,110 @@
+using System;
+using System.Collections.Generic;
+
+namespace GoogleSheets
+{
+  /// <summary>
+  /// Creates one contact group from the "group" input and any extended properties, then returns the
+  /// new entry's self and edit links.
+  /// </summary>
+  class CreateContactGroup : ContactsFeedClient,IApiMethod
+  {
+    public   void Execute(IRequestContext context)
+    {
+      int nameCount,valueCount,typeCount,index;
+      string propertyName,propertyValue;
+      ExtendedPropertyType propertyType;
+      string authToken,response,selfLinkPath,editLinkPath;
+      string[] linkValue;
+      if(ErrorContext.s())
+         ErrorContext.OU(context,null);
+
+      // parse input
+      agt=context;
+      string groupName=context.HY("group");
+      // An absent or empty group name is rejected before any request is sent.
+      if(groupName==null  ||  groupName.Equals(""))
+        throw ErrorFactory2.j("ContactGroupCreate","The name of the group must be specified.");
+
+      ContactGroup group=new ContactGroup();
+      group.SetTitle(groupName);
+
+      // extended property name and values
+      nameCount=context.Ha("extendedpropertyname");
+      valueCount=context.Ha("extendedpropertyvalue");
+      typeCount=context.Ha("extendedpropertytype");
+      // Names and values are paired by index, so their counts must match; types may be fewer than
+      // names.
+      if(nameCount!=valueCount)
+        throw ErrorFactory2.j("ContactGroupCreate","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+
+      for(index=0;index<nameCount;++index)
+      {
+        propertyName=context.aS("extendedpropertyname",index);
+        propertyValue=context.aS("extendedpropertyvalue",index);
+        // A property past the last supplied type gets KeyValuePair as its type, so passing no
+        // types at all is allowed.
+        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
+        group.AddItem(propertyName,propertyValue,propertyType);
+      }//for
+
+      authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
+      
+      // The group XML is posted to the default groups feed; the response is the created entry.
+      response=SendRequestWithVersion(GoogleServiceBase.InsertAction,group.ToXml(),authToken,ContactsFeedClient.DefaultGroupsFeedUrl,"3.0");
+      Reader=new FeedCacheSettings();
+      Reader.oc(true);
+      Reader.ow("CacheContent=true");
+      // The response is loaded into the reader so the XPath reads below can find the new entry's
+      // links.
+      Reader.oT(response);
+
+      // success
+      context.ar("success","true");
+
+      // set the links into the output column
+      selfLinkPath="/entry/link[@rel=\"self\"]";
+      editLinkPath="/entry/link[@rel=\"edit\"]";
+      // One array slot is reused for both reads, so each output is written right after its read
+      // and before the next read overwrites the slot.
+      linkValue=new string[1];
+      TryReadFirstValue(selfLinkPath,"href",linkValue);
+      context.ar("selflink",linkValue[0]);
+      TryReadFirstValue(editLinkPath,"href",linkValue);
+      context.ar("editlink",linkValue[0]);
+
+      j();
+    }
+
+    public   string DescribeOperation()
+    {
+        DescriptionBuilder builder=new DescriptionBuilder();
+      builder.bH("<mirorel:info desc='Creates a Google contact group.'>");
+
+      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+
+      builder.bH(GoogleServiceBase.AuthTokenInputXml);
+      builder.bH(GoogleServiceBase.EmailInputXml);
+      builder.bH(GoogleServiceBase.PasswordInputXml);
+
+      builder.bH("<input name=group                  desc='The name of the group.'  req=true/>");
+      builder.bH("<input name=extendedpropertytype"+
+              "#  desc='The type of the extended property to associate with the group.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
+      builder.bH("<input name=extendedpropertyname#  desc='The name of the extended property to associate with the group. "+
+              "Each group may have at most ten (10) extended properties associated.' />");
+      builder.bH("<input name=extendedpropertyvalue#"+
+              " desc='The value of the extended property to associate with the group. "+
+              "Each group may have at most ten (10) extended properties associated.' />");
+
+      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+
+      builder.bH("<output name=success               desc='True if the contact is created successfully.' />");
+      builder.bH("<output name=selflink              desc='The selflink of the contact.'/>");
+      builder.bH("<output name=editlink              desc='The editlink of the contact.'/>");
+      
+      builder.bH("</mirorel:info>");
+      string description=builder.ToString();
+      return description;
+    }
+  }
+}

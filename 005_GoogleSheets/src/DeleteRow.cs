@@ -1,0 +1,74 @@
+using System;
+
+namespace GoogleSheets {
+internal class DeleteRow : GoogleSheetsBase, IApiMethod{
+public void Run(IRequestContext context) {
+		if(ErrorContext.s()) ErrorContext.OU(context, null);
+		Config = context;
+String authToken = base.GetAuthToken(context, ServiceName);
+string rowLink = context.HY("rowlink");
+string row = context.HY("row");
+string name = context.HY("name");
+string id = context.HY("id");
+string sheetName = context.HY("sheetname");
+string rowUrl = "";
+// A rowlink is used directly; otherwise the row number plus an id, or a name and sheetname, are
+// needed to look up the edit link.
+if( !ErrorContext.fY(rowLink) ) rowUrl = rowLink;
+else if( !ErrorContext.fY(row) && (!ErrorContext.fY(id) || ( !ErrorContext.fY(name) && !ErrorContext.fY(sheetName))) ) {
+
+rowUrl = GetRowEditLink(context,authToken); 
+if (ErrorContext.fY(rowUrl)) 
+throw ErrorFactory2.j("DeleteRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+}
+else throw ErrorFactory2.j("DeleteRowException", "You must specify (a) rowlink; (b) row and Id; or (c) row, name, and sheetname.", new object[] {});
+
+JsonObjectMap headers = new JsonObjectMap();
+// With no etag, If-Match "*" deletes whatever version is current; when an etag is given, the
+// delete happens only if the row is unchanged.
+if(ErrorContext.fY(context.HY("etag")))
+	headers.p("If-Match", "*");
+else
+	headers.p("If-Match", context.HY("etag"));
+
+string response=null;
+
+try{
+ response = SendRequestWithHeadersVersion(DeleteAction,null, authToken, rowUrl, headers, "3.0");}
+catch(ApiException error){ if(!ErrorContext.fY(response)) throw new ParameterMissingException(response); else throw new ParameterMissingException(error);}
+
+// A successful delete returns an empty body, so any text in the response is treated as an error.
+if(!ErrorContext.fY(response))
+throw new ParameterMissingException(response);
+else{
+context.ar("success", "true");
+context.aG("Row deleted.", null);
+
+}
+
+	}
+	
+	public string GetManifest() {
+DescriptionBuilder builder = new DescriptionBuilder();
+builder.bH("<mirorel:info desc='Delete a row from a Google worksheet. Note that this only works with worksheets containing column headers.'>");
+builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
+builder.bH(GoogleServiceBase.AuthTokenInputXml);
+builder.bH(GoogleServiceBase.EmailInputXml);
+builder.bH(GoogleServiceBase.PasswordInputXml);
+builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.bH("<input name=name       desc='The spreadsheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' />");
+builder.bH("<input name=sheetname  desc='The worksheet name. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;.' default='sheet1' />");
+builder.bH("<input name=id         desc='The ID of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. Not needed if specifying &apos;id&apos; or &apos;rowlink&apos;. Otherwise, if you know the ID, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; are required.'/>");
+builder.bH("<input name=rowlink    desc='The link for the row to be deleted. The can be obtained from the googleSheetQuery operation. If you know rowlink enter it to avoid extra requests to the server. If left empty the &apos;name&apos;, &apos;sheetname&apos; (or &apos;id&apos;) and &apos;row&apos;  are required. '/>");
+builder.bH("<input name=etag       desc='The ETag value for the row to be deleted. If provided, this will ensure that the row has not been subsequently updated. This can be obtained from the googleSheetQuery operation.' />");
+builder.bH("<input name=row        desc='The row # to be deleted. The column headers cannot be deleted so the first row of data is row 1.' />");
+builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.bH("<output name=success   desc='Indicates the success of the operation.' />");
+builder.bH("</mirorel:info>");
+string manifest = builder.ToString();
+return manifest;
+	}
+
+public static string OperationName = "deleterow";
+}//CLS
+}//NMSP

@@ -1,0 +1,63 @@
+namespace GoogleSheets {
+   ///
+   /// Summary description for DeleteSheetAction.
+   /// 
+   internal class DeleteSheetAction:IApiMethod, IDescribed	{
+      private IRequestContext OlE_caller;
+								
+      public string GetDescription() {	 string W=null;
+	return W;
+	}
+
+		 /// <summary>
+		 /// Deletes one sheet by id through a single batchUpdate deleteSheet request.
+		 /// </summary>
+		 public void Execute(IRequestContext olEcontext) 	{ //main 
+            OlE_caller = olEcontext;
+			JsonWriter ojDcxt = olEcontext.lo();
+
+			ErrorContext.az(olEcontext.lG(), ojDcxt, false);
+
+            string sSheetId = olEcontext.HY("Sheetid");
+            // Both ids are required; the request cannot name a sheet without them.
+            if (ErrorContext.fY(sSheetId)) {
+               throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SheetId");
+            }
+
+            string sSpreadsheetid =  olEcontext.HY("spreadsheetid");       
+            if (ErrorContext.fY(sSpreadsheetid)) {
+               throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
+            }
+
+
+
+             //ok - build the request 
+            DescriptionBuilder sb = new DescriptionBuilder();
+            sb.bH("{\"requests\": [{\"deleteSheet\": {");
+            // Passed unquoted so the id goes into the JSON as a number.
+            sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
+            sb.bH("}}]}");
+
+
+            string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
+            ojDcxt.YT("url", sEndpoint);
+            ojDcxt.YT("requesttype", "POST");
+            ojDcxt.YT("postdata", sb.ToString());
+            ojDcxt.YT("isstoredprocedure", "true");
+
+            olEcontext.xV(new ResultStep(), ojDcxt, this);
+
+         }
+      
+
+      /// <summary>
+      /// Clears the returned data and reports only Success=true.
+      /// </summary>
+      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+            OlE_caller.lM().HJ("*");
+            OlE_caller.ar("Success", "true");
+            OlE_caller.le();
+         }
+   }
+
+}

@@ -1,0 +1,68 @@
+using System;
+
+namespace GoogleSheets
+{
+   /// <summary>
+   /// Delete a task list in a Google account.
+   /// </summary>
+   internal class DeleteTaskListCommand : TasksApiBase, IApiMethod
+   {
+      /// <summary>
+      /// Sends a DELETE for one task list. No response body is parsed, so no field rows are
+      /// produced.
+      /// </summary>
+      public void Execute(IRequestContext context)
+      {
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
+         
+         agt = context;
+         
+         String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
+         String url = TasksApiBase.TasksBaseUrl + "users/@me/lists/";
+         String id = context.HY("id");
+
+         // Input validation.
+         if (ErrorContext.fY(id))
+            throw new ParameterMissingException("The 'id' parameter must be specified.");
+         
+         // The path becomes users/@me/lists/{id}, for example users/@me/lists/abc. The id is
+         // appended exactly as given.
+         url += id;
+
+         String response = "";
+         try {
+            // The response string is not read after the call. Success is signalled only by the
+            // call returning without an exception.
+            response = base.SendRequest(GoogleServiceBase.DeleteAction, null, authToken, url);
+         }
+         catch (ApiException ex) {
+            if (!ErrorContext.fY(response)) {
+               throw new ParameterMissingException(response);
+            }
+
+            ThrowApiError(ex);
+         }
+      }
+
+      public String Describe()
+      {
+         DescriptionBuilder builder = new DescriptionBuilder();
+
+         builder.bH("<mirorel:info desc='Delete a task list in a Google account.'>");
+         builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+         builder.bH(GoogleServiceBase.AuthTokenInputXml);
+         builder.bH(GoogleServiceBase.EmailInputXml);
+         builder.bH(GoogleServiceBase.PasswordInputXml);
+         builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+         builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+         builder.bH(GoogleServiceBase.ApiKeyInputXml);
+         builder.bH("<input name=id              desc='The task list identifier.' required='true'/>");
+         builder.bH("<output name=success        desc='Delete task list success or not.'/>");
+         builder.bH("</mirorel:info>");
+         
+         String description = builder.ToString();
+         return description;
+      }
+    }
+}

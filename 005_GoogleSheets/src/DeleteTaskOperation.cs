@@ -1,0 +1,95 @@
+using System;
+using System.Collections;
+using GoogleSheets;
+
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Deletes one task, addressed as lists/{tasklistid}/tasks/{taskid}.
+	/// </summary>
+	internal class DeleteTaskOperation : TasksApiBase, IApiMethod
+    {
+        
+        public void Execute(IRequestContext context)
+        {
+            string authToken;
+            string url;
+            string taskListId;
+            string taskId;
+            string response;
+            
+            bool flag;
+
+            flag = !ErrorContext.s();
+            if (!flag) {
+              ErrorContext.OU(context, null);
+            }
+
+            this.agt = context;
+
+            authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
+
+            url = TasksApiBase.TasksBaseUrl + "lists/";
+            taskListId = context.HY("tasklistid");
+            taskId = context.HY("taskid");
+            // Both ids are required; neither is escaped before it is placed in the URL path.
+            flag = !ErrorContext.fY(taskListId) && !ErrorContext.fY(taskId);
+            if (!flag)
+            {
+                throw new ParameterMissingException("The 'tasklistid' and 'taskid' parameter must be specified.");
+            }
+            url = url + taskListId + "/tasks/" + taskId;
+            response = "";
+
+            try {
+              response = this.SendRequest(GoogleServiceBase.DeleteAction, null, authToken, url);
+            }
+            catch (ApiException ex)
+            {
+              flag = ErrorContext.fY(response);
+              if (!flag)
+              {
+                throw new ParameterMissingException(response);
+              }
+              else
+              {
+                // ThrowApiError always throws, so control never reaches the outputs after a failed
+                // request.
+                this.ThrowApiError(ex);
+              }
+            }
+            
+            // Set the output parameters on the table.
+            context.ar("success", ErrorContext.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
+            
+            context.aG("Delete Task " + taskId, (Hashtable) null);
+        }
+        
+        public string GetDescription()
+        {
+            DescriptionBuilder builder = new DescriptionBuilder();
+
+            builder.bH("<mirorel:info desc='Delete a task in a Google account.'>");
+            
+            builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+            builder.bH(GoogleServiceBase.AuthTokenInputXml);
+            builder.bH(GoogleServiceBase.EmailInputXml);
+            builder.bH(GoogleServiceBase.PasswordInputXml);
+            builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+            builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+            builder.bH(GoogleServiceBase.ApiKeyInputXml);
+
+            builder.bH("<input name=taskid          desc='The task identifier.' required='true'/>");
+            builder.bH("<input name=tasklistid      desc='The task list identifier.' required='true'/>");
+                        
+            builder.bH("<output name=success        desc='Delete task success or not.'/>");
+
+            builder.bH("</mirorel:info>");
+            
+            string getDescriptionXMLRetVal = builder.ToString();
+             
+            return getDescriptionXMLRetVal;
+        }
+        
+    }
+}

@@ -1,0 +1,78 @@
+using System;
+
+namespace GoogleSheets{
+internal class DeleteWorksheet: GoogleSheetsBase, IApiMethod{
+
+public string GetManifest(){
+
+	DescriptionBuilder builder  = new DescriptionBuilder();
+builder.bH("<mirorel:info desc='Delete an existing worksheet in a Google spreadsheet.'>");
+builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+builder.bH(GoogleServiceBase.AuthTokenInputXml);
+builder.bH(GoogleServiceBase.EmailInputXml);
+builder.bH(GoogleServiceBase.PasswordInputXml);
+builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+builder.bH("<input  name=name       desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+builder.bH("<input  name=feedlink   desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+builder.bH("<input  name=id         desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+builder.bH("<input  name=worksheet  desc='The name of the worksheet to be deleted.'/>");
+builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+builder.bH("<output name=success    desc='Whether the operation was successful or not.' />");
+
+string manifest = builder.ToString();
+return  manifest;
+}
+
+public void Run(IRequestContext context){
+
+if(ErrorContext.s()) ErrorContext.OU( context , null);
+
+Config = context;
+string authToken = base.GetAuthToken(context,ServiceName);
+string worksheetUrl="";
+string feedLink = context.HY("feedlink");
+string id = context.HY("id");
+string name = context.HY("name");
+
+// Only name is checked here; feedlink and id are read but do not decide the path, although
+// FindWorksheetEntry still prefers a feedlink.
+if( !ErrorContext.fY(name) ){
+	// The lookup uses the sheetname input, not the worksheet input listed in the manifest.
+	worksheetUrl = FindWorksheetEntry(context,authToken,true);
+	if (ErrorContext.fY(worksheetUrl)) 
+		throw ErrorFactory2.j("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+	}
+else throw ErrorFactory2.j("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
+
+
+// Inserts "/private/full" before the last path segment of the worksheet id, so
+// ".../worksheets/K/W" becomes ".../worksheets/K/private/full/W".
+int lastSlash = worksheetUrl.LastIndexOf('/');
+
+worksheetUrl = StringHelper.Substring(worksheetUrl,0,lastSlash) + "/private/full" + StringHelper.Substring(worksheetUrl,lastSlash,worksheetUrl.Length);
+
+JsonObjectMap headers = new JsonObjectMap();
+if(ErrorContext.fY(context.HY("etag")))
+	headers.p("If-Match", "*");
+else
+	headers.p("If-Match", context.HY("etag"));
+
+string response =  SendRequestWithHeadersVersion(DeleteAction,null, authToken,worksheetUrl, headers, "3.0");
+
+// As with row deletion, an empty response means success.
+if(!ErrorContext.fY(response))
+throw new ParameterMissingException(response);
+else{
+context.ar("success", "true");
+context.aG("Worksheet deleted.", null);
+
+}
+
+
+}
+
+
+public static string OperationName =  "sheetaddworksheet"; 
+
+}//cls
+}//NAM

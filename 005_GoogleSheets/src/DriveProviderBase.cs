@@ -1,0 +1,965 @@
+using System;
+using GoogleSheets;
+using System.Text;
+
+namespace GoogleSheets {
+  internal class DriveProviderBase : SslValidator, IHttpCallbacks {
+    protected internal int itemIndex        = 0;
+    protected internal int MaxRetries       = 0;
+    protected internal int RetryWaitSeconds = 0;
+    protected internal string ResourceId;
+
+    /*********************************************************************************
+     * Initialization
+     * 
+     * This method sets up the properties of the http object from the connection 
+     * and request properties.
+     *********************************************************************************/
+    public void Configure(IRequestContext context) {
+      // Initialize the HTTP object
+      Connection = new HttpConnection();
+      Connection.R(this);
+      Config = context;
+
+      // Set Http properties
+      Connection.AT("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
+
+      itemIndex = 0;
+
+      // Make sure the resource Id is set
+      if(!ErrorContext.fY(Config.HY("ResourceId"))) {
+        ResourceId = Config.HY("ResourceId");
+      } else if(!ErrorContext.fY(Config.HY("Id"))) {
+        ResourceId = Config.HY("Id");
+      }
+
+      // Set whether or not we are using team drives
+      if(ErrorContext.YP(Config.HY("TeamDriveSupport"), "true")) {
+        TeamDriveSupport = true;
+      }
+
+      MaxRetries = ErrorContext.YD(Config.HY("MaximumRequestRetries"), 5);
+      RetryWaitSeconds = ErrorContext.YD(Config.HY("RetryWaitTime"), 2);
+
+      if(!ErrorContext.fY(Config.HY("OAuthAccessToken"))) {
+        AccessToken = Config.HY("OAuthAccessToken");
+      } else
+      if(!ErrorContext.fY(Config.HY("authtoken"))) {
+        AccessToken = Config.HY("authtoken");
+      } else {
+        throw DriveException.Create("Google Drive Exception", "You must supply the OAuthAccessToken.");
+      }
+      Connection.A("Bearer " + AccessToken);
+
+      if(ErrorContext.YP(Config.HY("OfflineTestsTcl"), "true")) {
+        Connection.AT("HostName=http://127.0.0.1:" + Config.HY("RandomTclServerPort"));
+      }
+
+      // Set the http timeout from the timeout property
+      int n = BoolParser.W(Config.HY("timeout"));
+      if(n > 0) { Connection.Ak(n); }
+
+      // Detect proxy settings, if indicated
+      if(ErrorContext.YP(Config.HY("proxy_auto"), "true")) {
+        Connection.AT("RaiseProxyReadErrors=false");
+        Connection.Rv(true);
+      }
+
+      // Set the proxy if indicated...
+      if(!ErrorContext.fY(Config.HY("proxy_server")) && !Config.HY("proxy_auto").Equals("true")) {
+        Connection.Rk(Config.HY("proxy_server"));
+        if(!ErrorContext.fY(Config.HY("proxy_port"))) {
+          Connection.RC(ErrorContext.YD(Config.HY("proxy_port"), 0));
+        }
+
+        // What kind of proxy authentication should we use?
+        string authScheme = Config.HY("");
+        if(!ErrorContext.fY(authScheme)) {
+          if(StringHelper.K(authScheme, "basic")) { Connection.Rh(0);
+          } else if(StringHelper.K(authScheme, "digest")) { Connection.Rh(1);
+          } else if(StringHelper.K(authScheme, "proprietary")) { Connection.Rh(2);
+          } else if(StringHelper.K(authScheme, "none")) { Connection.Rh(3);
+          } else if(StringHelper.K(authScheme, "ntlm")) { Connection.Rh(4);
+          }
+        }
+
+        // Specify proxy credentials if indicated
+        if(!ErrorContext.fY(Config.HY("proxy_user"))) {
+          Connection.RT(Config.HY("proxy_user"));
+        }
+        if(!ErrorContext.fY(Config.HY("proxy_password"))) {
+          Connection.Rb(Config.HY("proxy_password"));
+        }
+
+        // If a proxy authorization string was indicated, use that in the 
+        // header instead of username/password.
+        String proxyAuthorization = Config.HY("proxy_authtoken");
+        if(!ErrorContext.fY(proxyAuthorization)) {
+          Connection.AT("ProxyAuthorization=" + proxyAuthorization);
+        }
+
+        // What kind of SSL do we want to use?
+        String sslType = Config.HY("proxy_ssltype");
+        if(StringHelper.K(sslType,"auto")) { Connection.RP(0);
+        } else if(StringHelper.K(sslType,"always")) { Connection.RP(1);
+        } else if(StringHelper.K(sslType,"never")) { Connection.RP(2);
+        } else if(StringHelper.K(sslType,"tunnel")) { Connection.RP(3);
+        }
+      }
+
+      // Set a firewall, if indicated
+      string firewallHost = Config.HY("firewall_server");
+      if(!ErrorContext.fY(firewallHost)) {
+        Connection.u();
+        Connection.C(firewallHost);
+        Connection.j(BoolParser.W(Config.HY("firewall_port")));
+
+        string firewallUser = Config.HY("firewall_user");
+        if(!ErrorContext.fY(firewallUser)) {
+          Connection.g(firewallUser);
+          Connection.F(Config.HY("firewall_password"));
+        }
+
+        String firewallType = Config.HY("firewall_type");
+        if(StringHelper.K(firewallType,"none")) { Connection.v(0);
+        } else if(StringHelper.K(firewallType,"tunnel")) { Connection.v(1);
+        } else if(StringHelper.K(firewallType,"socks4")) { Connection.v(2);
+        } else if(StringHelper.K(firewallType,"socks5")) { Connection.v(3);
+        }
+      }
+
+      // Set user-defined internal configs, if any were specified
+      if(Config.Ha("internalconfig") > 0) {
+        int configCount = Config.lG().HG("internalconfig");
+        for(int confx = 0; confx < configCount; confx++) {
+          Connection.AT(Config.aS("internalconfig", confx));
+        }
+      }
+
+      // Set whether or not we use keep-alive for HTTP connections.
+      Connection.AT("KeepAlive=" + Config.HY("UseHTTPKeepAlive"));
+    }
+
+    /*********************************************************************************
+     * Logging helper methods.
+     *********************************************************************************/
+    protected internal void LogRequest(string req) {
+      // Indicate that this connection has a request/response stream 
+      // that needs to get logged.
+      Connection.AT("TransferredRequest=On");
+
+      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      if(!ErrorContext.fY(logfile)) {
+        LogWriter.E(logfile).d(2, "[Request] {0}", req);
+      }
+    }
+
+    protected internal void LogResponse() {
+      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      if(!ErrorContext.fY(logfile)) {
+        LogWriter.E(logfile).d(2, 
+          "[Response] {0}", 
+          Connection.AT("StatusLine")
+          );
+
+        DescriptionBuilder t = new DescriptionBuilder();
+        t.bH("[Request]\r\n[HTTP Headers]\r\n");
+        t.bH(Connection.AT("SentHeaders"));
+        t.bH(Connection.AT("TransferredRequest"));
+        LogWriter.E(logfile).O(3, t.ToString());
+
+        t.F(0);
+        t.bH("[Response]\r\n[HTTP Headers]\r\n")
+         .bH(Connection.AT("StatusLine")).bH("\r\n");
+        t.bH(Connection.AT("TransferredHeaders"));
+        t.bH(Connection.AT("TransferredData"));
+        LogWriter.E(logfile).O(3, t.ToString());
+      }
+    }
+
+    /*********************************************************************************
+     * Build Data Common Helper Objects
+     *********************************************************************************/
+    protected internal void WriteFileMetadata(int x) {
+      DescriptionBuilder child_ids   = new DescriptionBuilder(),
+                         child_links = new DescriptionBuilder();
+
+      // Set values
+      string id = Connection.Rw(x);
+      bool folder = (Connection.AI(x) == 1);
+      Config.ar("Id",             id);
+      Config.ar("Name",           Connection.RD(x));
+      Config.ar("Description",    Connection.Rg(x));
+      Config.ar("Extension",      Connection.RN(x));
+      Config.ar("MIMEType",       Connection.Rx(x));
+      Config.ar("CreatedTime",    Connection.RS(x));
+      Config.ar("ModifiedTime",   Connection.Rl(x));
+      Config.ar("Size",           ErrorContext.ff(Connection.RZ(x)));
+      Config.ar("OwnerName",      Connection.Rq(x));
+      Config.ar("OwnerEmail",     Connection.Ru(x));
+      Config.ar("Folder",         folder ? "TRUE" : "FALSE");
+      Config.ar("Starred",        ErrorContext.fx(Connection.AY(x)));
+      Config.ar("Trashed",        ErrorContext.fx(Connection.AA(x)));
+      Config.ar("Viewed",         ErrorContext.fx(Connection.Ae(x)));
+      Config.ar("ParentIds",      Connection.Rm(x));
+      Config.ar("TeamDriveId",    Connection.AR(x));
+
+      if(folder && 
+         !ErrorContext.Ys(Config.HY("skipChildren"), false)
+      ) {
+        while(true) {
+          Connection.g();
+          Connection.yU("q", "mimeType='" + Connection.Rx(x) + "'");
+          Connection.Ag(id);
+
+          for(int i = 0; i < Connection.R(); i++) {
+            child_ids.bH(i > 0 ? (";" + Connection.I(i)) : Connection.I(i));
+            child_links.bH(i > 0 ? (";" + Connection.h(i)) : Connection.h(i));
+          }
+
+          string t = Connection.F();
+          if(ErrorContext.fY(t)) { break; }
+        }
+      }
+
+      Config.ar("ChildIds",   ErrorContext.fY(child_ids.ToString()) ? null : child_ids.ToString());
+      Config.ar("ChildLinks", ErrorContext.fY(child_links.ToString()) ? null : child_links.ToString());
+    }
+
+    internal void WriteTeamDriveMetadata(int x) {
+      string[] ulabels = {
+        "User can add children to the team drive's folders.",
+        "User can change the team drive's background image.",
+        "User can comment on the team drive's files.",
+        "User can copy files in the team drive.",
+        "User can delete the team drive.",
+        "User can download the team drive's files.",
+        "User can edit the team drive's files.",
+        "User can list the children of folders in the team drive.",
+        "User can add, remove, and update team drive members.",
+        "User can read revisions of the team drive's files.",
+        "User can remove children from the team drive's folders.",
+        "User can rename the team drive's files and folders.",
+        "User can rename the team drive.",
+        "User can share the team drive's files and folders."
+      };
+
+      int u = Connection.Ah(x);
+      String cap = ToBinary(u);
+      DescriptionBuilder capList = new DescriptionBuilder();
+      for(int i = cap.Length - 1; i >= 0; i--) {
+        if(cap[i] == '1') {
+          capList.bH(ulabels[cap.Length - i - 1]);
+          if(i != 0) {
+            capList.bH("\n");
+          }
+        }
+      }
+      Config.ar("Id",           Connection.Ab(x));
+      Config.ar("Name",         Connection.AC(x));
+      Config.ar("Capabilities", capList.ToString());
+      Config.ar("CreatedTime",  Connection.Av(x));
+    }
+
+    /* Helper function to turn decimals into binary string format. */
+    private string ToBinary(int u) {
+      DescriptionBuilder sb = new DescriptionBuilder();
+      int[] buf = new int[40];
+      int i = 0;
+      while(u > 0) {
+        buf[i++] = u % 2;
+        u /= 2;
+      }
+
+      for(int n = i-1; n >= 0; n--) {
+        sb.bH(buf[n]);
+      }
+      string ret = sb.ToString();
+      return ret;
+    }
+
+    /*****************************
+     * Http callback interface implementations
+     *****************************/
+    public void ApplyStatusOptions(String a, String b, bool c, String d, int e) {}
+    public void ApplyRequestHeader(int a, String b) {}
+    public void ApplyResponseHeader(int a, String b) {}
+    public void ApplyAccessFlags(int a, int b, bool[] c) {}
+    public void ApplyFileFilter(string a, int b, int c, String d, string e, bool f) {}
+    public void ApplyUploadOptions(string a, string b, string c, string d, int e, string f, string g, string h, long i, bool j) {}
+    public void ApplyDownloadOptions(string a, string b, string c, string d, string e, bool f) {}
+    public void ApplyRetryOptions(string a, int b, string c) {}
+    public void ApplyTimeoutOptions(string a, string b, string c, int d) {}
+    public void ApplyChunkOptions(int a, long b, int c, byte[] d) {}
+
+    /********************************************************************
+     * Fields
+     ********************************************************************/
+    protected internal HttpConnection Connection = null;
+    protected internal string AccessToken = "";      // OAuth access token
+    protected internal string SavedValue = null;
+    protected internal bool TeamDriveSupport = false;     // Team Drive support
+
+    public static string SchemaNamespace = "<ns name='http://www.melmetro.com/ns?GoogleDriveOps/v1/' />";
+
+    protected internal String SettingsSchema = SchemaNamespace +
+      "<input name=OAuthAccessToken desc='The OAuth access token obtained by completing the GetOAuthAccessToken stored procedure.' />" +
+      "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
+      "<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' />" +
+      "<input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' />" +
+      "<input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' />" +
+      "<input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' />" +
+      "<input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' />" +
+      "<input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' />" +
+      "<input name='proxy_authtoken'   desc='The proxy authentication token.' />" +
+      "<input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>" +
+      "<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' />" +
+      "<input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' />" +
+      "<input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' />" +
+      "<input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' />" +
+      "<input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>" +
+      "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" +
+      "<input name=internalconfig#     desc='Sets an internal configuration setting.'/>" +
+      "<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>" +
+      "<input name='verbosity'         desc='The detail level to use when logging the exchanged/transferred data to the file specified by the logfile input.'/>";
+  }
+
+  internal class AddPermissionOperation : DriveProviderBase, IApiMethod {
+
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = "";
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      Connection.y();
+
+      string role  = ErrorContext.YI(context.HY("Role"),"");
+      if(StringHelper.K(role,"READER")) {
+        Connection.p(itemIndex, 0);
+      } else if(StringHelper.K(role,"WRITER")) {
+        Connection.p(itemIndex, 1);
+      } else if(StringHelper.K(role,"OWNER")) {
+        Connection.p(itemIndex, 2);
+        Connection.yU("transferOwnership", "true");
+      } else if(StringHelper.K(role,"COMMENTER")) {
+        Connection.p(itemIndex, 3);
+      } else if(StringHelper.K(role,"ORGANIZER")) {
+        Connection.p(itemIndex, 4);
+      }
+
+      bool discover = false;
+      if(!ErrorContext.fY(context.HY("AllowFileDiscovery"))) {
+        discover = ErrorContext.YP(context.HY("AllowFileDiscovery"), "true");
+      }
+
+      string ptype = ErrorContext.YI(context.HY("Type"), "");
+      if(StringHelper.K(ptype,"USER")) {
+        Connection.v(itemIndex, 0);
+      } else if(StringHelper.K(ptype,"GROUP")) {
+        Connection.v(itemIndex, 1);
+      } else if(StringHelper.K(ptype,"DOMAIN")) {
+        Connection.v(itemIndex, 2);
+        Connection.y(itemIndex, discover);
+      } else if(StringHelper.K(ptype,"ANYONE")) {
+        Connection.v(itemIndex, 3);
+        Connection.y(itemIndex, discover);
+      }
+
+      if(!ErrorContext.fY(context.HY("EmailAddress"))) {
+        Connection.L(itemIndex, context.HY("EmailAddress"));
+      }
+      if(!ErrorContext.fY(context.HY("Domain"))) {
+        Connection.d(itemIndex, context.HY("Domain"));
+      }
+
+      String id = "";
+      try {
+        LogRequest("AddPermission");
+        Connection.E(itemIndex, 1);
+        Connection.Al(this.ResourceId);
+      } finally {
+        this.LogResponse();
+      }
+      id = Connection.RI(0);
+
+      if(!ErrorContext.fY(id)) {
+        context.ar("Success", "TRUE");
+        context.ar("PermissionId", id);
+        context.ar("ResourceId", this.ResourceId);
+      } else {
+        context.ar("Success", "FALSE");
+      }
+
+       // Return the result
+      context.le();
+    }
+  }
+
+
+  internal class AddTeamDriveOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = "";
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      String id = "";
+      try {
+        LogRequest("AddTeamDrive");
+        id = Connection.yT(context.HY("Name"), ErrorContext.t());
+      } finally {
+        this.LogResponse();
+      }
+
+      context.ar("Id", id);
+
+       // Return the result
+      context.le();
+    }
+  }
+
+  internal class CreateFolderOperation : DriveProviderBase, IApiMethod {
+
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      var mf = new DescriptionBuilder();
+      mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
+      mf.bH(SettingsSchema);
+      mf.bH("<input  name=Name         desc='The name of the folder to be created. required='true' />");
+      mf.bH("<input  name=Description   desc='A short description of the file or folder.' />");
+      mf.bH("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Parents#      desc='A list of the parent Ids for the newly created folder.' />");
+      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.bH("<output name=Id            desc='The Id of the newly created folder.' />");
+
+      string md = mf.ToString();
+      return md;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      Connection.n();
+      Connection.AT("IncludeFolderProperties=true");
+
+      if(!ErrorContext.fY(context.HY("Description"))) {
+        Connection.O(itemIndex, context.HY("Description"));
+      }
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+
+      String parentIds = "";
+      if(!ErrorContext.fY(context.HY("ParentIds"))) {
+        parentIds = context.HY("ParentIds");
+      }
+
+      string newId = "";
+      try {
+        LogRequest("CreateFolder");
+        newId = Connection.yw(context.HY("Name"), parentIds);
+      } finally {
+        this.LogResponse();
+      }
+
+      if(!ErrorContext.fY(newId)) {
+        context.ar("Success", "TRUE");
+        context.ar("Id", newId);
+      } else {
+        context.ar("Success", "FALSE");
+      }
+
+       // Return the result
+      context.le();
+    }
+  }
+
+  internal class CreateSpreadsheetOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      var mf = new DescriptionBuilder();
+      mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
+      mf.bH(SettingsSchema);
+      mf.bH("<input  name=Title         desc='The name of the spreadsheet to be created. required='true' />");
+      mf.bH("<input  name=Description   desc='A short description of the spreadsheet.' />");
+      mf.bH("<input  name=Starred       desc='Whether or not the resource is starred.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Restricted    desc='Whether or not the resource is restricted.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Hidden        desc='Whether or not the resource is hidden.' default='FALSE' values='TRUE,FALSE' />");
+      mf.bH("<input  name=Parents       desc='The Ids of the parent folders for the created spreadsheet.' />");
+      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+      mf.bH("<output name=Id            desc='The Id of the newly created folder.' />");
+
+      string md = mf.ToString();
+      return md;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      Connection.AT("IncludeFolderProperties=true");
+
+      Connection.n();
+
+      if(!ErrorContext.fY(context.HY("Description"))) {
+        Connection.O(itemIndex, context.HY("Description"));
+      }
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      Connection.C(itemIndex, ErrorContext.Ys(context.HY("Restricted"), false));
+
+      if(!ErrorContext.fY(context.HY("Parents"))) {
+        Connection.yJ(itemIndex, context.HY("Parents"));
+      }
+
+      string newId = "";
+      try {
+        LogRequest("CreateSpreadsheet");
+        newId = Connection.yL( 
+                 context.HY("Title"),
+                 "application/vnd.google-apps.spreadsheet"
+                );
+      } finally {
+        this.LogResponse();
+      }
+
+      if(!ErrorContext.fY(newId)) {
+        context.ar("Success", "TRUE");
+        context.ar("Id", newId);
+      } else {
+        context.ar("Success", "FALSE");
+      }
+
+       // Return the result
+      context.le();
+    }
+  }
+
+  internal class DeletePermissionOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      var mf = new DescriptionBuilder();
+      mf.bH("<mirorel:info desc='Permanently deletes a permission applied to a resource on the user&apos;s Google Drive.' >");
+      mf.bH(SettingsSchema);
+      mf.bH("<input  name=PermissionId  desc='The Id of the permission to be deleted. required='true' />");
+      mf.bH("<input  name=ResourceId    desc='The Id of the resource. required='true' />");
+      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+
+      string md = mf.ToString();
+      return md;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      Connection.y();
+      Connection.F(itemIndex, context.HY("PermissionId"));
+      try {
+        LogRequest("DeletePermission");
+        Connection.E(itemIndex, 3);
+        Connection.Al(this.ResourceId);
+      } finally {
+        this.LogResponse();
+      }
+
+      context.ar("Success", "TRUE");
+      context.le();
+    }
+  }
+
+  internal class DeleteResourceOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      var mf = new DescriptionBuilder();
+      mf.bH("<mirorel:info desc='Permanently deletes a file or folder from the user&apos;s Google Drive. The resource is not moved to trash, and is perminately deleted.' >");
+      mf.bH(SettingsSchema);
+      mf.bH("<input  name=Id            desc='The Id of the resource to be deleted. required='true' />");
+      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+
+      string md = mf.ToString();
+      return md;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      try {
+        LogRequest("DeleteResource");
+        Connection.AF(this.ResourceId);
+      } finally {
+        this.LogResponse();
+      }
+
+      context.ar("Success", "TRUE");
+      context.le();
+    }
+  }
+
+  internal class DeleteTeamDriveOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      var mf = new DescriptionBuilder();
+      mf.bH("<mirorel:info desc='Permanently deletes a Team Drive.' >");
+      mf.bH(SettingsSchema);
+      mf.bH("<input  name=Id       desc='The Id of the Team Drive to be deleted. required='true' />");
+      mf.bH("<output name=Success       desc='Whether the operation was successful or not.' />");
+
+      string md = mf.ToString();
+      return md;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      try {
+        LogRequest("DeleteTeamDrive");
+        Connection.Aj(context.HY("Id"));
+      } finally {
+        this.LogResponse();
+      }
+
+      context.ar("Success", "TRUE");
+      context.le();
+    }
+  }
+
+  internal class DownloadFileOperation : DriveProviderBase, IApiMethod {
+
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = "";
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      Connection.q(ErrorContext.YI(context.HY("localfile"), null));
+      Connection.u(ErrorContext.Ys(context.HY("Overwrite"), false));
+
+      try {
+        LogRequest("DownloadFile");
+
+        Connection.yx(this.ResourceId, ErrorContext.YI(context.HY("FileFormat"),""));
+      } finally {
+        this.LogResponse();
+      }
+
+      if(Connection.E().Length > 0) {
+        if(context.HY("Encoding").Equals("NONE")) {
+          context.ar("FileData", ErrorContext.aQ(Connection.E()));
+        } else if(context.HY("Encoding").Equals("BASE64")) {
+          context.ar("FileData", ErrorContext.aU(Connection.E()));
+        }
+      }
+
+      context.ar("Success", "TRUE");
+      context.le();
+    }
+  }
+
+  internal class DriveException : ErrorCatalogBase {
+    private KeyIndexMap<string, string> translations;
+    protected internal DriveException() {
+      this.translations = new KeyIndexMap<string, string>();
+      this.translations.R("You must supply the OAuthAccessToken.", "OAuthAccessTokenを提供する必要があります。");
+      this.translations.R("You must specify either the LocalFile path or FileData.", "LocalFileパスまたはFileDataのいずれかを指定する必要があります。");
+    }
+
+    public string Localize(string locale, string message) {
+        string result = message;
+        if (locale.Equals(ErrorFactory4.m)) {
+            string translated = this.translations.m(message);
+            if (!ErrorContext.fY(translated)) {
+                result = translated;
+            }
+        }
+        return result;
+    }
+
+    public static ApiException Create(string title, string message, params Object[] args) {
+        return ErrorFactory4.C(Instance, title, message, args);
+    }
+
+    public static DriveException Instance = new DriveException();
+  }
+
+  internal class ListPermissionsOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = null;
+
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
+        Connection.m(context.HY("NextPageToken"));
+      }
+
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
+
+      try {
+        LogRequest("ListPermissions");
+        Connection.AN(this.ResourceId);
+      } catch (RequestException e) {
+          if(!ErrorContext.ar(e).Contains("not found")) {
+            throw e;
+          }
+      } finally {
+        this.LogResponse();
+      }
+
+      String nextPageToken = Connection.A();
+      for(int x = 0; x < Connection.m(); x++) {
+        if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
+        resultsSoFar += 1;
+
+        // Get role
+        string role = "";
+        if(Connection.Re(x) == 0) { role = "READER";
+        } else if(Connection.Re(x) == 1) { role = "WRITER";
+        } else if(Connection.Re(x) == 2) { role = "OWNER";
+        } else if(Connection.Re(x) == 3) { role = "COMMENTER";
+        } else if(Connection.Re(x) == 4) { role = "ORGANIZER";
+        }
+        
+        // Get type
+        string type = "";
+        if(Connection.Ro(x) == 0) { type = "USER";
+        } else if(Connection.Ro(x) == 1) { type = "GROUP";
+        } else if(Connection.Ro(x) == 2) { type = "DOMAIN";
+        } else if(Connection.Ro(x) == 3) { type = "ANYONE";
+        }
+
+        // Get discovery
+        String allow = null;
+        if(type.Equals("ANYONE") || type.Equals("DOMAIN")) {
+          allow = Connection.RY(x) ? "true" : "false";
+        }
+
+        context.ar("PermissionId",      Connection.RI(x));
+        context.ar("ResourceId",        this.ResourceId);
+        context.ar("Role",              role);
+        context.ar("Type",              type);
+        context.ar("EmailAddress",      Connection.RA(x));
+        context.ar("Domain",            Connection.RR(x));
+        context.ar("AllowFileDiscovery",allow);
+
+        if(x + 1 == Connection.m() && !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+        ) {
+          context.ar("NextPageToken",  nextPageToken);
+          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
+          context.ar("OldPageToken",   nextPageToken);
+        }
+
+        context.le();
+      }
+    }
+  }
+
+  internal class ListResourcesOperation : DriveProviderBase, IApiMethod {
+
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = "";
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      if(!ErrorContext.fY(context.HY("IncludeFiles"))) {
+        Connection.AT("IncludeFiles=" + context.HY("IncludeFiles"));
+      }
+
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
+        Connection.Rj(context.HY("NextPageToken"));
+      }
+
+      if(!ErrorContext.fY(context.HY("Query"))) {
+        Connection.yU("q", context.HY("Query"));
+      }
+
+      if(!ErrorContext.fY(context.HY("OrderBy"))) {
+        Connection.yU("orderBy", context.HY("OrderBy"));
+      }
+
+      if(TeamDriveSupport) {
+        Connection.yU("includeTeamDriveItems", "true");
+        if(!ErrorContext.fY(context.HY("TeamDriveId"))) {
+          Connection.yU("corpora", "teamDrive");
+          Connection.yU("teamDriveId", context.HY("TeamDriveId"));
+        } else {
+          Connection.yU("corpora", "user,allTeamDrives");
+        }
+      }
+
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      Connection.yU("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
+
+      try {
+        LogRequest("ListResources");
+        if(!ErrorContext.fY(context.HY("Id"))) {
+          Connection.AS(context.HY("Id"));
+        } else {
+          Connection.s();
+        }
+      } catch (RequestException e) {
+          if(!ErrorContext.ar(e).Contains("not found")) {
+            throw e;
+          }
+      } finally {
+        this.LogResponse();
+      }
+
+      String nextPageToken = Connection.I();
+      for(int x = 0; x < Connection.q(); x++) {
+        if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
+        resultsSoFar += 1;
+        WriteFileMetadata(x); // Add resource to table
+
+        if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+        ) {
+          context.ar("NextPageToken",  nextPageToken);
+          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
+          context.ar("OldPageToken",   nextPageToken);
+        }
+
+        context.le();
+      }
+    }
+  }
+
+  internal class ListTeamDrivesOperation : DriveProviderBase, IApiMethod {
+
+    /***************************************************
+     * Method Definition
+     ***************************************************/
+    public String GetInputSchema() {
+      String methodDef = "";
+
+      return methodDef;
+    }
+
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
+        Connection.Ao(context.HY("NextPageToken"));
+      }
+
+      if(!ErrorContext.fY(context.HY("Query"))) {
+        Connection.yU("q", context.HY("Query"));
+      }
+
+      if(!ErrorContext.fY(context.HY("OrderBy"))) {
+        Connection.yU("orderBy", context.HY("OrderBy"));
+      }
+
+      if(!ErrorContext.fY(context.HY("DomainAdminAccess"))) {
+        Connection.yU("useDomainAdminAccess", context.HY("DomainAdminAccess"));
+      }
+
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
+
+      try {
+        LogRequest("ListTeamDrives");
+        Connection.z();
+      } finally {
+        this.LogResponse();
+      }
+
+      String nextPageToken = Connection.t();
+      for(int x = 0; x < Connection.B(); x++) {
+        if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
+        resultsSoFar += 1;
+        WriteTeamDriveMetadata(x); // Add resource to table
+
+        if(x + 1 == Connection.B() && 
+           (!(resultsSoFar >= limit && limit != -1)) && 
+           !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+        ) {
+          context.ar("NextPageToken",  nextPageToken);
+          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
+          context.ar("OldPageToken",   nextPageToken);
+        }
+
+        context.le();
+      }
+    }
+  }
+}

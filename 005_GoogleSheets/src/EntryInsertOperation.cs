@@ -1,0 +1,125 @@
+using System;
+
+namespace GoogleSheets
+{
+	class EntryInsertOperation : FeedEntryOperationBase, IApiMethod
+	{
+		public void Execute(IRequestContext context)
+		{
+			if (ErrorContext.s())
+			{
+				ErrorContext.OU(context, null);
+			}
+			this.agt = context;
+
+			string authToken = this.GetAuthToken(context, context.HY("service"));
+			string url = context.HY("url");
+			string entry = "";
+			// A raw entry supplied by the caller takes precedence, and all the separate entry
+			// inputs are then ignored.
+			if (!ErrorContext.fY(context.HY("entry")))
+			{
+				entry = context.HY("entry");
+			}
+			else
+			{
+				entry = this.BuildEntryXml(context);
+			}
+			string response = null;
+			try
+			{
+				response = this.SendRequest(GoogleServiceBase.InsertAction, entry, authToken, url);
+			}
+			catch (ApiException ex)
+			{
+				if (!ErrorContext.fY(response))
+				{
+					throw new ParameterMissingException(response);
+				}
+				throw new ParameterMissingException(ex);
+			}
+			context.ar("success", "true");
+			this.WriteFeedOutputs(context, "New entry inserted", null, response);
+		}
+
+		/// <summary>
+		/// Builds a minimal Atom entry, leaving out every element whose input is empty. Text values
+		/// go through fD before being placed in the markup.
+		/// </summary>
+		public string BuildEntryXml(IRequestContext context)
+		{
+			DescriptionBuilder builder = new DescriptionBuilder();
+			string title = context.HY("title");
+			string subtitle = context.HY("subtitle");
+			string content = context.HY("content");
+			string contentType = context.HY("contenttype");
+			string authorName = context.HY("authorname");
+			string authorEmail = context.HY("authoremail");
+			builder.bH("<?xml version='1.0' encoding='utf-8'?>");
+			builder.bH("<entry xmlns='http://www.w3.org/2005/Atom'>");
+			if (!ErrorContext.fY(title))
+			{
+				builder.bH("<title>" + ErrorContext.fD(title) + "</title>");
+			}
+			if (!ErrorContext.fY(subtitle))
+			{
+				builder.bH("<subtitle>" + ErrorContext.fD(subtitle) + "</subtitle>");
+			}
+			// The author element is written when either a name or an e-mail is present.
+			if (!ErrorContext.fY(authorName) || !ErrorContext.fY(authorEmail))
+			{
+				builder.bH("<author>");
+				if (!ErrorContext.fY(authorName))
+				{
+					builder.bH("<name>" + ErrorContext.fD(authorName) + "</name>");
+				}
+				if (!ErrorContext.fY(authorEmail))
+				{
+					builder.bH("<email>" + ErrorContext.fD(authorEmail) + "</email>");
+				}
+				builder.bH("</author>");
+			}
+			if (!ErrorContext.fY(content))
+			{
+				// The content type is lower-cased for the type attribute, as TEXT becomes "text".
+				// contenttype must be present whenever content is, or ToLower fails on null.
+				builder.bH("<content type='" + ErrorContext.fD(contentType.ToLower()) + "'>" + ErrorContext.fD(content) + "</content>");
+			}
+			builder.bH("</entry>");
+			return builder.ToString();
+		}
+
+		public string GetInfo()
+		{
+			DescriptionBuilder builder = new DescriptionBuilder();
+			builder.bH("<mirorel:info desc='Insert a new entry.'>");
+			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.bH(FeedEntryOperationBase.ServiceInput);
+			builder.bH(FeedEntryOperationBase.UrlInput);
+			builder.bH(GoogleServiceBase.AuthTokenInputXml);
+			builder.bH(GoogleServiceBase.EmailInputXml);
+			builder.bH(GoogleServiceBase.PasswordInputXml);
+			builder.bH(FeedEntryOperationBase.IdOutput);
+			builder.bH(FeedEntryOperationBase.TitleOutput);
+			builder.bH(FeedEntryOperationBase.UpdatedOutput);
+			builder.bH(FeedEntryOperationBase.EditLinkOutput);
+			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.bH("<input  name=authorname     desc='The name of the author of the entry. Note that not all Google services support this.' />");
+			builder.bH("<input  name=authoremail    desc='The author&apos;s email address. Note that not all Google services support this.' />");
+			builder.bH("<input  name=title          desc='The title of the entry.' required='true' />");
+			builder.bH("<input  name=content        desc='The content of the entry.' required='true' />");
+			builder.bH("<input  name=contenttype    desc='The type of the content (TEXT, HTML, or XHTML).' values='TEXT,HTML,XHTML' default='TEXT' />");
+			builder.bH("<input  name=subtitle       desc='The subtitle of the entry.'  />");
+			builder.bH("<input  name=entry          desc='The atom entry to insert. If this is provided the other entry elements are ignored.' />");
+			builder.bH("<output name=author_name    desc='The entry author&apos;s name.' />");
+			builder.bH("<output name=author_email   desc='The entry author&apos;s email.' />");
+			builder.bH("<output name=content        desc='The content for this entry.' />");
+			builder.bH("<output name=title          desc='The title for this entry.' />");
+			builder.bH("<output name=success        desc='Boolean indication of successful insert.' />");
+			builder.bH("<output name=updated        desc='The date and time this entry was last updated.' />");
+			builder.bH("<output name=*              desc='Other output is determined by the service being accessed.' />");
+			builder.bH("</mirorel:info>");
+			return builder.ToString();
+		}
+	}
+}

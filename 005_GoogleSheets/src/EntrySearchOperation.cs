@@ -1,0 +1,64 @@
+using System;
+
+namespace GoogleSheets
+{
+	class EntrySearchOperation : FeedEntryOperationBase, IApiMethod
+	{
+		public void Execute(IRequestContext context)
+		{
+			if (ErrorContext.s())
+			{
+				ErrorContext.OU(context, null);
+			}
+			this.agt = context;
+
+			string authToken = this.GetAuthToken(context, context.HY("service"));
+			string url = context.HY("url");
+			string response = null;
+			// The query is passed through fV before being appended. With no query the URL ends in
+			// a bare "?".
+			string query = (ErrorContext.fY(context.HY("query")) ? "" : ErrorContext.fV(context.HY("query")));
+			try
+			{
+				response = this.SendRequest(GoogleServiceBase.GetAction, "", authToken, url + "?" + query);
+			}
+			catch (ApiException ex)
+			{
+				if (!ErrorContext.fY(response))
+				{
+					throw new ParameterMissingException(response);
+				}
+				throw new ParameterMissingException(ex);
+			}
+			this.WriteFeedOutputs(context, "Google data search", null, response);
+		}
+
+		public string GetInfo()
+		{
+			DescriptionBuilder builder = new DescriptionBuilder();
+			builder.bH("<mirorel:info desc='Search all the entries of a particular feed for a specific String.'>");
+			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+			builder.bH(FeedEntryOperationBase.ServiceInput);
+			builder.bH(FeedEntryOperationBase.UrlInput);
+			builder.bH(GoogleServiceBase.AuthTokenInputXml);
+			builder.bH(GoogleServiceBase.EmailInputXml);
+			builder.bH(GoogleServiceBase.PasswordInputXml);
+			builder.bH(FeedEntryOperationBase.IdOutput);
+			builder.bH(FeedEntryOperationBase.TitleOutput);
+			builder.bH(FeedEntryOperationBase.UpdatedOutput);
+			builder.bH(FeedEntryOperationBase.EditLinkOutput);
+			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+			builder.bH("<input name='query'         desc='A GData query string to search with (e.g. &apos;updated-min=2006-10-26T08:47:39&apos;, &apos;author=Liz&apos;).' />");
+			builder.bH("<input name='logfile'       desc='File used to log the request and response. May be useful for debugging.'/>");
+			builder.bH("<output name=id             desc='The ID assigned to this entry.' />");
+			builder.bH("<output name=author_name    desc='The entry author&apos;s name.' />");
+			builder.bH("<output name=author_email   desc='The entry author&apos;s email.' />");
+			builder.bH("<output name=content        desc='The content for this entry.' />");
+			builder.bH("<output name=title          desc='The title for this entry.' />");
+			builder.bH("<output name=updated        desc='The date and time this entry was last updated.' />");
+			builder.bH("<output name=*              desc='Other output is determined by the service being accessed.' />");
+			builder.bH("</mirorel:info>");
+			return builder.ToString();
+		}
+	}
+}

@@ -1,0 +1,204 @@
+using System;
+using System.Collections.Generic;
+
+
+namespace GoogleSheets
+{
+  using System.Linq;
+  
+  internal class ErrorResponseParser : ErrorHandlerBase
+  {
+    /// <summary> * Stores the reference to Throttling Instruction.
+    /// </summary>
+    private NotFoundError matchedRule = null;
+
+    /// <summary> * Boolean to indicate throttling pattern found.
+    /// </summary>
+    private bool matching = false;
+
+    /// <summary> * List of all Error Codes.
+    /// </summary>
+    private StringList2<string> errorCodes = null;
+
+    private StringList2<string> errorMessages = null;
+
+    protected internal StringList2<string> CodePaths = null;
+
+    /// <summary> * List of all Error Message Paths to extract error.
+    /// </summary>
+    protected internal StringList2<string> MessagePaths = null;
+
+    /// <summary> * List of all Throttling Patterns to look for.
+    /// </summary>
+    protected internal StringList2<string> RetryPaths = null;
+
+		protected internal static readonly string DefaultErrorCode="500";
+
+		private string commonPath;
+
+		protected internal StringList2<NotFoundError> RetryRules;
+		public ErrorResponseParser(IRequestContext context) {
+			this.ParseSettings(context);
+		}
+
+    /// <summary> * Returns the error built from the parsed response.
+    /// </summary>
+    public ApiException BuildResult()
+    {
+      if (null != matchedRule)
+        return matchedRule;
+      ApiException a = null;
+      if (null != errorMessages)
+      {
+        string code = ErrorResponseParser.DefaultErrorCode;
+        DescriptionBuilder builder = new DescriptionBuilder();
+        if(null != errorCodes){
+			code = errorCodes.K(0);
+			int count = (errorMessages.m() > errorCodes.m()) ? errorMessages.m() : errorCodes.m();
+			for (int i = 0; i < count; i++) {
+				string errorCode = errorCodes.K(i);
+				string message = errorMessages.K(i);
+				builder.bH("[" + errorCode + "] " + message + ((message.EndsWith(".")) ? " " : ". "));
+			}
+        }
+		else {
+			foreach (string message in this.errorMessages) {
+				builder.bH(message + ((message.EndsWith(".")) ? " " : ". "));
+			}
+		}
+        a = new ApiException(code, builder.ToString());
+      }
+      return a;
+    }
+
+    /// <summary> * This method checks if a throttling pattern is as per previous filtering.
+    /// </summary>
+    public void MarkMatched(DescriptionBuilder path)
+    {
+      if (!(this.matching || (null != commonPath && !path.ToString().Equals(commonPath))))
+      {
+        this.matching = true;
+      }
+    }
+
+    /// <summary> * This method retrieves the settings according to the ThrottlingPattern.
+    /// </summary>
+    public void ProcessResponse(DescriptionBuilder path, string value)
+    {
+	  if(this.matching){
+		string currentPath = path.ToString();
+		this.ProcessValue(currentPath, value);
+	    if(null != commonPath && currentPath.Equals(commonPath)){
+		  this.matching = false;
+		}
+	  }
+    }
+
+    private void ProcessValue(string path, string value)
+    {
+      if (null != RetryPaths && RetryPaths.Contains(path))
+      {
+        NotFoundError rule = this.RetryRules.K(this.RetryPaths.IndexOf(path));
+        if (ErrorContext.YP(rule.h(), "CONTAINS"))
+        {
+          if (-1 < value.IndexOf(rule.E()))
+          {
+            matchedRule = rule;
+          }
+        }
+        else if (value.Equals(rule.E()))
+        {
+          matchedRule = rule;
+        }
+      }
+      if (0 < value.Length && this.CodePaths.Contains(path))
+      {
+        if (null == this.errorCodes)
+          this.errorCodes = new StringList2<string>();
+        errorCodes.Add(ErrorContext.fT(value));
+      }
+      if (0 < value.Length && this.MessagePaths.Contains(path))
+      {
+        if (null == this.errorMessages)
+          this.errorMessages = new StringList2<string>();
+        this.errorMessages.Add(ErrorContext.fT(value));
+      }
+    }
+
+    /// <summary> * Parse out Error and Retry Parameters from the RowBlock Element.
+    /// @param context  
+    /// </summary>
+    private void ParseSettings(IRequestContext context)
+    {
+      JsonWriter settings = context.lG();
+      if (0 < settings.HG("errormessagepath")) {
+		  this.MessagePaths = new StringList2<string>();
+		for (int i = 0; i < settings.HG("errormessagepath"); i++) {
+			string path = settings.Yk("errormessagepath", i);
+			this.MessagePaths.Add(path);
+		}
+
+      }
+      if (0 < settings.HG("errorcodepath")) {
+		  this.CodePaths = new StringList2<string>();
+		for (int i = 0; i < settings.HG("errorcodepath"); i++) {
+			this.CodePaths.Add(settings.Yk("errorcodepath", i));
+		}
+      }
+      if (0 < this.MessagePaths.m() && 0 < this.CodePaths.m() || 0 < this.MessagePaths.m()) {
+		commonPath = ErrorResponseParser.GetCommonPrefix(null, this.MessagePaths);
+		commonPath = ErrorResponseParser.GetCommonPrefix(commonPath, this.CodePaths);
+      }
+      if (0 < settings.HG("errorretrypath") && settings.HG("errorretrypath") == settings.HG("errorretryvalue")) {
+		  string match = "EQUALS";
+		  if (!ErrorContext.fY(settings.Hr("retrymatch")) && ErrorContext.YP(settings.Hr("retrymatch"), "CONTAINS")) {
+			  match = "CONTAINS";
+		  }
+		  this.RetryRules = new StringList2<NotFoundError>();
+		  this.RetryPaths = new StringList2<string>();
+		for (int i = 0; i < settings.HG("errorretrypath"); i++) {
+			NotFoundError rule = new NotFoundError("");
+			rule.u(settings.Yk("errorretrypath", i));
+			rule.y(settings.Yk("errorretryvalue", i));
+			if (settings.HG("errormaxreqretries") > i) {
+				rule.s(ErrorContext.YD(settings.Hr("errormaxreqretries"), -1));
+			}
+			if (settings.HG("errorretrywaittime") > i) {
+				rule.F(ErrorContext.YD(settings.Hr("errorretrywaittime"), -1));
+			}
+			rule.B(match);
+			this.RetryPaths.Add(rule.h());
+			this.RetryRules.Add(rule);
+		}
+      }
+    }
+
+    /// <summary> * Method to get the Common string amongst all paths.
+    /// @param initialValue
+    /// @param paths
+    /// @return  
+    /// </summary>
+    private static string GetCommonPrefix(string initialValue, StringList2<string> paths)
+    {
+      foreach (string path in paths) {
+		  if (null == initialValue) {
+			  initialValue = path;
+		  } else {
+			  int length = (initialValue.Length < path.Length) ? initialValue.Length : path.Length;
+			  for (int i = 0; i < length; i++) {
+				  if (!(initialValue[i] == path[i])) {
+					  initialValue = StringHelper.Substring(initialValue, 0, i);
+					  break;
+				  }
+			  }
+		  }
+      }
+
+      if (ErrorContext.aM(initialValue, "/", true))
+      {
+        initialValue = StringHelper.Substring(initialValue, 0, initialValue.Length - 1);
+      }
+      return initialValue;
+    }
+  }
+}

@@ -1,0 +1,119 @@
+using System;
+
+namespace GoogleSheets {
+   ///
+   /// Summary description for FormatRangeAction.
+   /// 
+   internal class FormatRangeAction:IApiMethod, IDescribed	{
+      private IRequestContext olEContext;
+								
+      public string GetDescription() {	 string W=null;
+	return W;
+	}
+
+		 /// <summary>
+		 /// Applies background colour and font settings to one A1 range through a repeatCell
+		 /// request.
+		 /// </summary>
+		 public void Execute(IRequestContext olEContext) 	{ //main 
+            this.olEContext = olEContext;
+            JsonWriter ojDCxt = olEContext.lo();
+
+            ErrorContext.az(olEContext.lG(), ojDCxt, false);
+
+            string sSpreadsheetid = olEContext.HY("spreadsheetid"); 
+            if (ErrorContext.fY(sSpreadsheetid)) {
+                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
+            }
+            string sSheetid = olEContext.HY("Sheetid");
+            // Zero is allowed here, although the message says greater than 0; only negative or
+            // non-numeric ids are rejected.
+            if (!ErrorContext.fY(sSheetid) && (ErrorContext.YD(sSheetid, -1) < 0)) {
+                throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
+            }
+            string sRange = olEContext.HY("Range");
+            if (ErrorContext.fY(sRange)) {
+                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "Range");
+            }
+
+            A1Range bcR = new A1Range(sRange);
+            // A1Range gives 1-based indexes; the API wants a 0-based start and an exclusive end,
+            // so only the starts drop by one. For example, B2:C4 gives rows 1 to 4 and columns 1
+            // to 3.
+            string sStartRow = ErrorContext.fP(bcR.GetStartRowIndex() - 1);
+            string sEndRow = ErrorContext.fP(bcR.GetEndRowIndex());
+            string sStartCol = ErrorContext.fP(bcR.GetStartColumnIndex() - 1);
+            string sEndCol = ErrorContext.fP(bcR.GetEndColumnIndex());
+            string scolor = olEContext.HY("BackgroundColor");
+            string backgroundBlue = "", backgroundGreen = "", backgroundRed = "";
+            // The colour is "r,g,b" with each part from 0 to 255; fewer than three parts makes the
+            // indexing throw.
+            if (!ErrorContext.fY(scolor)) {
+                backgroundRed = ToColorFraction(StringHelper.m(scolor, ",")[0]);
+                backgroundGreen =  ToColorFraction(StringHelper.m(scolor, ",")[1]);
+                backgroundBlue = ToColorFraction(StringHelper.m(scolor, ",")[2]);                
+            }
+            string sBold = olEContext.HY("Bold");
+            string sFontSize = olEContext.HY("FontSize");
+            string sFontFamily = olEContext.HY("FontFamily");
+            BatchBuilder json = new BatchBuilder();
+            json.h("/JSON/requests[0]/repeatCell/range/sheetId", sSheetid, CategoryCatalog<CategoryKind>.akf);
+            json.h("/JSON/requests[0]/repeatCell/range/startRowIndex", sStartRow, CategoryCatalog<CategoryKind>.akf);
+            json.h("/JSON/requests[0]/repeatCell/range/endRowIndex", sEndRow, CategoryCatalog<CategoryKind>.akf);
+            json.h("/JSON/requests[0]/repeatCell/range/startColumnIndex", sStartCol, CategoryCatalog<CategoryKind>.akf);
+            json.h("/JSON/requests[0]/repeatCell/range/endColumnIndex", sEndCol, CategoryCatalog<CategoryKind>.akf);
+            if (!ErrorContext.fY(scolor)) {
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/red", backgroundRed, CategoryCatalog<CategoryKind>.akf);
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/green", backgroundGreen, CategoryCatalog<CategoryKind>.akf);
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/blue", backgroundBlue, CategoryCatalog<CategoryKind>.akf);
+            }
+            if (!ErrorContext.fY(sFontSize)) {
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/fontSize", sFontSize, CategoryCatalog<CategoryKind>.akf);
+            }
+            if (!ErrorContext.fY(sFontFamily)) {
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/fontFamily", sFontFamily, CategoryCatalog<CategoryKind>.G);
+            }
+            if (!ErrorContext.fY(sBold)) {
+                json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/bold", sBold, CategoryCatalog<CategoryKind>.y);
+            }
+            // The mask always covers both backgroundColor and textFormat, so any parts not sent in
+            // this request are reset.
+            string fields = "userEnteredFormat(backgroundColor,textFormat)";
+
+            json.h("/JSON/requests[0]/repeatCell/fields", fields, CategoryCatalog<CategoryKind>.G);
+
+            string tempEl = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
+            ojDCxt.YT("url", tempEl);
+            ojDCxt.YT("requesttype", "POST");
+            ojDCxt.YT("postdata", json.ToString());
+
+            olEContext.xV(new ResultStep(), ojDCxt, this);
+         }
+      
+
+      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+            this.olEContext.lM().HJ("*");
+            this.olEContext.ar("Success", "true");
+            this.olEContext.le();
+         }
+
+        /// <summary>
+        /// Turns a 0-255 channel into the 0-1 fraction the API expects, cut off (not rounded) after
+        /// two decimals. For example, 128 gives 0.50196… and becomes "0.50".
+        /// </summary>
+        public string ToColorFraction(string rgbValue) {
+            double newColor = double.Parse(rgbValue);
+            double convertedValue = (newColor / 255);
+            string preStr = ErrorContext.fa(convertedValue);
+            if (preStr.Contains(".")) {
+                // Takes the dot and two digits after it; this assumes the formatted text has at
+                // least two digits after the dot.
+                preStr = StringHelper.m(preStr, 0, preStr.IndexOf(".") + 3);
+            }
+
+            return preStr;
+        }
+        
+
+   }
+}

@@ -1,0 +1,7 @@
+namespace GoogleSheets {
+  /// <summary>
+  /// Empty class with no members in this file.
+  /// </summary>
+  class FormatterFactory {
+  }
+}

@@ -1,0 +1,101 @@
+using System;
+
+using EvdeFen.Sql;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Runs an INSERT either from a sub-SELECT's rows or from rows built by the subclass.
+	/// </summary>
+	internal abstract class InsertOperation :SheetsConnection,IDescribed,IApiMethod,IWriter{
+		internal static char[] Delimiters;
+		protected internal StringList2<JsonWriter> pendingRows=new StringList2<JsonWriter>();
+		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
+		protected internal ResultInfoReader rowSource;
+		protected internal string tableName;
+		protected internal bool singleRowResult=false;
+		public abstract void BuildRows();
+		public virtual void Process(IRequestContext context) {
+			ConfigureInsert(context);
+			ExecuteInsert();
+		}
+		public virtual void ConfigureInsert(IRequestContext context) {
+			Configure(context);
+			N="/";
+			J="post";
+		}
+		public virtual void ExecuteInsert() {
+			EvdeFen.Sql.SqlStatement source=GetInsertSource(l);
+			if(source!=null) {
+				tableName=source.GetTableName();
+				rowSource=((OperationContext)this).u.v();
+				JsonWriter[] rows;
+				try {
+					// An empty source table name gives null rows rather than a lookup.
+					rows=ErrorContext.fY(tableName)?null:rowSource.p(tableName);
+				} catch(Exception ex) {
+					throw new ParameterMissingException(ChecksumException.h(ex));
+				}
+				HandleRows(rows);
+			} else {
+				BuildRows();
+			}
+			// The request is sent only when a request processor is present.
+			if(((OperationContext)this).L!=null) {
+				s.bJ(dbh);
+				s.F(N);
+				s.L(J);
+				this.t(((OperationContext)this).L,dbf,this,s);
+			}
+			// Results of an insert-from-select describe the source rows; otherwise returned
+			// records or a single affected row are reported.
+			if(rowSource!=null) {
+				SqlApiHelpers.WriteResultInfo(columns,rowSource,pendingRows,P,tableName);
+			} else {
+				if(U.GetCount()>0) {
+					RecordSetExecutor.WriteAffectedRows(P,U.GetCount());
+					RecordSetExecutor.WriteRecords(P,U);
+				} else {
+					if(singleRowResult) {
+						RecordSetExecutor.WriteAffectedRows(P,1);
+					}
+				}
+			}
+		}
+
+		public virtual EvdeFen.Sql.SqlStatement GetInsertSource(EvdeFen.Sql.SqlParser parser) {
+			EvdeFen.Sql.SqlStatement statement=parser.GetStatement();
+			if((object)statement is EvdeFen.Sql.SqlInsertStatement) {
+				return parser.GetInsert().GetSelect();
+			}
+			return null;
+		}
+
+		public virtual void HandleRows(JsonWriter[] rows) {
+			throw new ApiException("Generic Insert","You must override this method.");
+		}
+
+		public virtual void InsertRow(JsonWriter row) {
+			throw new ApiException("Generic Insert","You must override this method.");
+		}
+
+		/// <summary>
+		/// Rows from a source table are inserted; other rows are echoed as output rows.
+		/// </summary>
+		public virtual void ProcessRow(JsonWriter row) {
+			if(rowSource!=null) {
+				InsertRow(row);
+			} else {
+				FlushRows(row);
+			}
+		}
+
+		public virtual void FlushRows(JsonWriter row) {
+			P.le();
+			return;
+		}
+
+		public string GetTag() {
+			return null;
+		}
+	}
+}

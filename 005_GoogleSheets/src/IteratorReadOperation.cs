@@ -1,0 +1,48 @@
+using EvdeFen.Sql;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Reads through a stored iterator kept across calls, returning at most iteratorPageSize rows
+	/// each time.
+	/// </summary>
+	internal abstract class IteratorReadOperation :PagedReadOperation{
+		protected internal IApiMethod processor=null;
+		protected internal IteratorState iterator;
+		private int iteratorPageSize;
+		public override void Send() {
+			// Default page size here is 1000, unlike 500 in the paged base.
+			iteratorPageSize=ErrorContext.YD(dbf.Hr("PageSize"),1000);
+			StateStore store=(StateStore)(object)P.Hb("StateStore");
+			iterator=(IteratorState)(object)store.ar("ITERATOR");
+			// Returns early when an iterator exists and a rows@next value is also set.
+			if(!(iterator==null||!ErrorContext.fY(P.HY("rows@next")))) {
+				return;
+			}
+			if(iterator!=null) {
+				IterateRows();
+			} else {
+				GetSpreadsheetId();
+				if(processor==null) {
+					processor=((OperationContext)this).L;
+				}
+				iterator=new IteratorState();
+				P.ae("OpSettings",((OperationContext)this).s);
+				iterator.A=P.aZ(processor,dbf);
+				int timeout=ErrorContext.YD(P.HY("Timeout"),300);
+				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
+				iterator.A.bV(timeout>300?timeout:300);
+				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.
+				iterator.A.ba(iteratorPageSize*5);
+				iterator.A.bY(1);
+				store.xJ("ITERATOR",iterator);
+				IterateRows();
+			}
+		}
+
+		public virtual void IterateRows() {
+			for(int index=0;iterator.A.HV()&&index<iteratorPageSize;index+=1) {
+				iterator.A.bP(this.P);
+			}
+		}
+	}
+}

@@ -1,0 +1,136 @@
+using System;
+
+namespace GoogleSheets
+{
+  /// <summary>
+  /// Lists contact groups from the default groups feed, narrowed by optional paging, modified-date
+  /// and deleted-item filters.
+  /// </summary>
+  class ListContactGroups : ContactsFeedClient,IApiMethod
+  {
+    // members
+    string authToken="";
+    string response="";
+
+    public   void Execute(IRequestContext context)
+    {
+      string feedUrl=ContactsFeedClient.DefaultGroupsFeedUrl;
+
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
+
+      // parse input
+      agt=context;
+      authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
+
+      JsonObjectMap queryParams=new JsonObjectMap();
+      string maxResults=context.HY("maxresults");
+      // Each filter is added only when its input is non-empty, so an omitted input leaves the
+      // service default in place.
+      if(!ErrorContext.fY(maxResults))
+      {
+        // The input is passed through BoolParser.W and the result is turned back into text before
+        // it is sent.
+        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+      }
+
+      string startIndex=context.HY("startindex");
+      if(!ErrorContext.fY(startIndex))
+      {
+        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+      }
+      
+      string startModifiedDate=context.HY("startmodifieddate");
+      if(!ErrorContext.fY(startModifiedDate))
+      {
+        string formattedDate;
+        // Any failure from FormatDate is turned into an error that names the bad input, so the raw
+        // parse exception never reaches the caller.
+        try
+        {
+          formattedDate=FormatDate(startModifiedDate);
+        }
+        catch(Exception)
+        {
+          throw ErrorFactory2.j("ContactGroupListException","The date [{0}] cannot be parsed.",startModifiedDate);
+        }
+        // The start date bounds the feed from below as updated-min; the end date below bounds it
+        // from above as updated-max.
+        queryParams.p("updated-min",formattedDate);
+      }
+
+      string endModifiedDate=context.HY("endmodifieddate");
+      if(!ErrorContext.fY(endModifiedDate))
+      {
+        string formattedDate;
+        try
+        {
+          formattedDate=FormatDate(endModifiedDate);
+        }
+        catch(Exception)
+        {
+          throw ErrorFactory2.j("ContactGroupListException","The date [{0}] cannot be parsed.",endModifiedDate);
+        }
+        queryParams.p("updated-max",formattedDate);
+      }
+
+      string showDeleted=context.HY("showdeleted");
+      if(!ErrorContext.fY(showDeleted))
+      {
+        // The value is normalized through BoolParser.g before it goes into the query.
+        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+      }
+
+      // append the query params to the feed url
+      feedUrl=BuildQueryUrl(feedUrl,queryParams);
+
+      response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,feedUrl,"3.0");
+
+      if(ErrorContext.fY(response))
+        throw ErrorFactory2.j("ContactGroupListException","No results were returned.");
+
+      Reader=new FeedCacheSettings();
+      Reader.oc(true);
+      Reader.ow("CacheContent=true");
+      Reader.oT(response);
+
+      // process the stream
+      ParseFeed(context,ContactsFeedClient.KindGroup,true);
+    }
+
+    public   string DescribeOperation()
+    {
+        DescriptionBuilder builder=new DescriptionBuilder();
+      builder.bH("<mirorel:info desc='Lists Google contact groups.'>");
+
+      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+
+      builder.bH(GoogleServiceBase.AuthTokenInputXml);
+      builder.bH(GoogleServiceBase.EmailInputXml);
+      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.bH(GoogleServiceBase.MaxResultsInputXml);
+      builder.bH("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
+      builder.bH("<input  name=extendedproperties          desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL'/>");
+      builder.bH("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.bH("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.bH("<input  name=showdeleted                 desc='Include deleted contact groups in the returned contacts feed'/>");
+
+      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+
+      builder.bH("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
+      builder.bH("<output name=id                          desc='The id of the contact group.' />");
+      builder.bH("<output name=updated                     desc='The last update time.' />");
+      builder.bH("<output name=group                       desc='The title of the contact group.' />");
+      builder.bH("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
+      builder.bH("<output name=selflink                    desc='The self link of the contact.' />");
+
+      builder.bH("<output name=totalresults                desc='The total results returned by the query.' />");
+      builder.bH("<output name=startindex                  desc='The index of the first result.' />");
+      builder.bH("<output name=itemsperpage                desc='The items in one page.' />");
+      builder.bH("<output name=nextindex                   desc='The next index to retrieve next page.' />");
+      builder.bH("</mirorel:info>");
+      string description=builder.ToString();
+      return description;
+    }
+  }
+}

@@ -1,0 +1,160 @@
+using System;
+
+namespace GoogleSheets
+{
+  /// <summary>
+  /// Lists contacts from the user's feed or from a domain feed, with optional paging, date, group,
+  /// deleted-item and text filters.
+  /// </summary>
+  class ListContacts : ContactsFeedClient,IApiMethod
+  {
+    // members
+    string authToken="";
+    string response="";
+
+    public   void Execute(IRequestContext context)
+    {
+      string feedUrl;
+
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
+
+      // parse input
+      agt=context;
+      this.authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
+
+      // An empty domain uses the default contacts feed; any other value builds the feed URL for
+      // that domain.
+      if(ErrorContext.fY(context.HY("domain")))
+      {
+        feedUrl=ContactsFeedClient.DefaultContactsFeedUrl;
+      }
+      else
+      {
+        feedUrl=ContactsFeedClient.GetContactsFeedUrl(context.HY("domain"));
+      }
+
+      JsonObjectMap queryParams=new JsonObjectMap();
+      string maxResults=context.HY("maxresults");
+      // Each filter is added only when its input is non-empty; paging values pass through
+      // BoolParser.W and are sent as text.
+      if(!ErrorContext.fY(maxResults))
+      {
+        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+      }
+
+      string startIndex=context.HY("startindex");
+      if(!ErrorContext.fY(startIndex))
+      {
+        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+      }
+      
+      string startModifiedDate=context.HY("startmodifieddate");
+      if(!ErrorContext.fY(startModifiedDate))
+      {
+        string formattedDate;
+        // A date that FormatDate cannot handle is reported with the input text rather than the
+        // underlying exception.
+        try
+        {
+          formattedDate=FormatDate(startModifiedDate);
+        }
+        catch(Exception)
+        {
+          throw ErrorFactory2.j("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
+        }
+        // The start date is sent as updated-min and the end date below as updated-max.
+        queryParams.p("updated-min",formattedDate);
+      }
+
+      string endModifiedDate=context.HY("endmodifieddate");
+      if(!ErrorContext.fY(endModifiedDate))
+      {
+        string formattedDate;
+        try
+        {
+          formattedDate=FormatDate(endModifiedDate);
+        }
+        catch(Exception)
+        {
+          throw ErrorFactory2.j("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
+        }
+        queryParams.p("updated-max",formattedDate);
+      }
+
+      string group=context.HY("group");
+      if(!ErrorContext.fY(group))
+      {
+        // The group value is sent unchanged; the operation description asks for a group id here.
+        queryParams.p("group",group);
+      }
+
+      string showDeleted=context.HY("showdeleted");
+      if(!ErrorContext.fY(showDeleted))
+      {
+        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+      }
+
+      string query=context.HY("query");
+      if(!ErrorContext.fY(query))
+      {
+        // The search text is sent unchanged as q, a full-text query on contact fields.
+        queryParams.p("q",query);
+      }
+
+      // append the query params to the feed url
+      feedUrl=BuildQueryUrl(feedUrl,queryParams);
+
+      // The request goes out with protocol version "3.0", as in every operation shown here.
+      response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,this.authToken,feedUrl,"3.0");
+
+      // An empty response is raised as an error instead of parsing an empty feed.
+      if(ErrorContext.fY(response))
+        throw ErrorFactory2.j("ContactListException","No results were returned.");
+
+      Reader=new FeedCacheSettings();
+      Reader.oc(true);
+      Reader.ow("CacheContent=true");
+      Reader.oT(response);
+
+      // process the stream
+      ParseFeed(context,ContactsFeedClient.KindContact,true);
+    }
+
+    public   string DescribeOperation()
+    {
+        DescriptionBuilder builder=new DescriptionBuilder();
+      builder.bH("<mirorel:info desc='Lists Google contacts.'>");
+
+      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+
+      builder.bH(GoogleServiceBase.AuthTokenInputXml);
+      builder.bH(GoogleServiceBase.EmailInputXml);
+      builder.bH(GoogleServiceBase.PasswordInputXml);
+      builder.bH(GoogleServiceBase.MaxResultsInputXml);
+      builder.bH("<input  name=startindex                  desc='The 1-based index of the first result to be retrieved.' />");
+      builder.bH("<input  name=startmodifieddate           desc='The lower bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.bH("<input  name=endmodifieddate             desc='The upper bound on entry update dates.(yyyy-MM-dd)' />");
+      builder.bH("<input  name=showdeleted                 desc='Include deleted contacts in the returned contacts feed'/>");
+      builder.bH("<input  name=group                       desc='The group id constrains the results to only the contacts belonging to the group specified.' />");
+      builder.bH("<input  name=query                       desc='Fulltext query on all contacts data fields.' />");
+      builder.bH("<input  name=domain                      desc='If specified, determines whether or not to list domain contacts. Ex: example.com' />");
+
+      builder.bH("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");
+      builder.bH("<input name=extendedproperties           desc='Comma separated list of the extended properties to return. Use &apos;ALL&apos; to fetch all extended properties.'  def='ALL' />");
+
+      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+
+      // Contact fields share one output schema instead of being listed here one by one.
+      builder.bH(ContactsFeedClient.OutputSchema);
+
+      builder.bH("<output name=totalresults                desc='The total results returned by the query.' />");
+      builder.bH("<output name=startindex                  desc='The index of the first result.' />");
+      builder.bH("<output name=itemsperpage                desc='The items in one page.' />");
+      builder.bH("<output name=nextindex                   desc='The next index to retrieve next page.' />");
+      builder.bH("</mirorel:info>");
+      string description=builder.ToString();
+      return description;
+    }
+  }
+}

@@ -1,0 +1,58 @@
+using System;
+
+namespace GoogleSheets
+{
+    /// <summary>
+    /// Builds the column list from the first row: the primary key at 0, rows@next at 1, then
+    /// generated names from position 2.
+    /// </summary>
+    class ListRowWriter : ValueWriterFactory {
+        protected internal bool hasHeader;
+        protected internal bool isColumnOrientation;
+        public string primaryKey;
+        protected internal JsonObjectMap values;
+        protected internal bool respectCase;
+
+
+        public override void Initialize(IRequestContext olEContext) {
+            hasHeader = ErrorContext.Ys(olEContext.HY("header"), false);
+            isColumnOrientation = ErrorContext.YP(olEContext.HY("Orientation"), "columns");
+            primaryKey = ErrorContext.YI(olEContext.HY("PrimaryKey"), "id");
+            respectCase = ErrorContext.Ys(olEContext.HY("transform:respectcase"), false);
+            values = new JsonObjectMap();
+        }
+        public override void ProcessRow(JsonWriter ojDXRow) {
+            int counter;
+            // The names are set only once; later, longer rows add names for the extra positions.
+            if (values.A() == 0) {
+                counter = 0;
+                values.p(primaryKey, counter++);
+                values.p("rows@next", counter++);
+                WriteColumnNames(ojDXRow, counter);
+            }
+            if (values.A() < ojDXRow.HY().Count) {
+                for (counter = values.A(); counter < ojDXRow.HY().Count; counter++) {
+                    // Position 2 becomes the first data column, hence counter - 1.
+                    values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
+                }
+            }
+            ojDXRow.HZ(values);
+        }
+        protected internal virtual void WriteColumnNames(JsonWriter row, Int32 index) {
+            for (int counter = 2; counter < row.HY().Count; counter++) {
+                values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
+            }
+        }
+        protected internal string GetColumnName(bool byRow, Int32 index) {
+            // Names are R1, R2… when byRow is true, otherwise letters from 1 (1 gives "a");
+            // lower-cased unless respectcase is set.
+            string name = (byRow) ? "R" + index : A1Range.ToColumnLetters(index - 1);
+            string result = respectCase ?  name : name.ToLower();
+            return result;
+        }
+        public override bool HasRows() {
+            // When a header row is present it is not returned as data.
+            return !hasHeader;
+        }
+    }
+}

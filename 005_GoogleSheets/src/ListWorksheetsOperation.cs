@@ -1,0 +1,120 @@
+using System;
+
+namespace GoogleSheets {
+  /// <summary>
+  /// Lists the worksheets of one spreadsheet and returns the feed links that RangeOperation accepts
+  /// as inputs.
+  /// </summary>
+  internal class ListWorksheetsOperation : GoogleSheetsBase, IApiMethod {
+    
+
+    // NOTE: key = "sheetlistworksheets"
+    public static string OperationName = "sheetlistworksheets";
+
+
+    public void Execute(IRequestContext xml) {
+      if (ErrorContext.s()) ErrorContext.OU(xml, null);
+      agt = xml;
+
+      // connection name
+      string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
+     
+      // inputs
+      string feedLink = xml.HY("feedlink");
+      string id = xml.HY("id");
+      string name = xml.HY("name");
+
+      // determine proper feed link
+      // feed link is prioritized by given order
+      string feedName;
+
+      // Inputs are tried in the order feedlink, id, name; the first non-empty one wins and the
+      // others are ignored.
+      if (!ErrorContext.fY(feedLink)) {
+        feedName = feedLink;
+      } else if (!ErrorContext.fY(id)) {
+        // Only the text after the last "/" of the id is used as the spreadsheet key. For example,
+        // ".../spreadsheets/abc" becomes FeedsBaseUrl + "worksheets/abc/private/full". An id with
+        // no "/" is used whole.
+        feedName = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+      } else if (!ErrorContext.fY(name)) {
+        // Looking up by name costs an extra request to find the spreadsheet's worksheets feed. An
+        // empty result means no match was found.
+        feedName = FindContentSource(xml, connName);
+        if (ErrorContext.fY(feedName))
+          throw ErrorFactory2.j("ListWorksheetsException", "The specified spreadsheet or worksheet cannot be found.");
+      } else {
+        throw ErrorFactory2.j("ListWorksheetsException", "The feed link, Id, or name must be specified.");
+      }
+
+
+      // make request and parse the response
+      string str = SendRequestWithVersion(GoogleServiceBase.GetAction, null, connName, feedName, "3.0");
+
+      RssDataQuery hashUt = new RssDataQuery(xml, str);
+
+      string entryPath = "/feed/entry";
+      int index = 0;
+
+      int count = 1;
+      // Only "entry" children advance index, so index stays aligned with the 1-based position in
+      // "/feed/entry[n]".
+      while (count <= hashUt.GetChildCount()) {
+        if (hashUt.GetNodeLocalName(count - 1).ToLower().Equals("entry")) {
+          index++;
+
+          string sheetName = hashUt.GetValue(entryPath + "[" + index + "]/title", null);
+          // The input id is overwritten with each worksheet's id; it is not read again after
+          // feedName has been chosen.
+          id = hashUt.GetValue(entryPath + "[" + index + "]/id", null);
+
+          xml.ar("id", id);
+          xml.ar("rss:guid", id);
+          xml.ar("sheetname", sheetName);
+          xml.ar("listfeed", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
+          // The cells feed link is found by its rel value and can be passed straight to
+          // RangeOperation as cellsfeed.
+          xml.ar("cellsfeed", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/spreadsheets/2006#cellsfeed']", "href"));
+          xml.ar("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
+          xml.ar("rowcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:rowCount", null));
+          xml.ar("colcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:colCount", null));
+          xml.ar("visapilink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/visualization/2008#visualizationApi']", "href"));
+          xml.ar("editlink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='edit']", "href"));
+
+          xml.aG("Google worksheet #" + index, sheetName);
+        }
+        hashUt.SetCurrentPath("//");
+
+        count++;
+      }
+    }
+
+    public string Describe()
+    {
+      DescriptionBuilder xmlOutput = new DescriptionBuilder();
+      xmlOutput.bH("<mirorel:info desc='List the worksheets in a Google spreadsheet.'>");
+      xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
+      xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);
+      xmlOutput.bH(GoogleServiceBase.EmailInputXml);
+      xmlOutput.bH(GoogleServiceBase.PasswordInputXml);
+      xmlOutput.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      xmlOutput.bH("<input  name=name           desc='The spreadsheet name. If left blank the feedlink or id is required.' />");
+      xmlOutput.bH("<input  name=feedlink       desc='The feed link of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.' />");
+      xmlOutput.bH("<input  name=id             desc='The ID of the spreadsheet. This can be obtained from the googleSheetListSpreadsheets operation.'/>");
+      xmlOutput.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+      xmlOutput.bH("<output name=colcount       desc='Indicates the number of columns in the worksheet, including columns that contain only empty cells.'/>");
+      xmlOutput.bH("<output name=id             desc='The ID of the worksheet.' />");
+      xmlOutput.bH("<output name=rowcount       desc='Indicates the number of total rows in the worksheet, including rows that contain only empty cells.'/>");
+      xmlOutput.bH("<output name=sheetname      desc='The name of the worksheet.'/>");
+      xmlOutput.bH("<output name=updated        desc='The date and time the worksheet was last updated.'/>");
+      xmlOutput.bH("<output name=listfeed       desc='The list feed link of the worksheet.'/>");
+      xmlOutput.bH("<output name=cellsfeed      desc='The cells feed link of the worksheet.'/>");
+      xmlOutput.bH("<output name=visfeedlink    desc='The Google visualization API link for the worksheet.'/>");
+      xmlOutput.bH("<output name=editlink       desc='The edit URL of the worksheet contained within the spreadsheet.'/>");
+      xmlOutput.bH("</mirorel:info>");
+
+      string returnStr = xmlOutput.ToString();
+      return returnStr;
+    }
+  }
+}

@@ -1,0 +1,40 @@
+using EvdeFen.Sql;
+
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Maps result columns to table columns on the first row, then reuses that mapping for every
+	/// row.
+	/// </summary>
+	internal class MirrorRowProcessor : RowProcessor
+	{
+		private JsonObjectMap mirrorMap;
+		private IRequestContext context;
+		private bool mapped;
+		private string tableName;
+
+		public override void Initialize(IRequestContext a)
+		{
+			this.tableName = a.HY("transform:tableName");
+			this.columns = SqlApiHelpers.GetColumnSet(a, this.tableName);
+			this.context = a;
+			this.mirrorMap = new JsonObjectMap();
+			this.mapped = false;
+		}
+
+        private TableInfo2 columns = new TableInfo2();
+
+		public override void ProcessRow(JsonWriter a)
+		{
+			// The mapping is built from the first row's column map, so later rows must have the
+			// same layout.
+			if (!mapped)
+			{
+				SqlApiHelpers.MapResultColumns((JsonObjectMap)a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
+				mapped = true;
+			}
+
+			SqlApiHelpers.CopyMatchedValues((JsonObjectMap)a.Ha(), (ObjectList)a.HY(), mirrorMap);
+		}
+	}
+}

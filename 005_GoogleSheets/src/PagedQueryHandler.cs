@@ -1,0 +1,174 @@
+using System;
+using EvdeFen.Sql;
+
+namespace GoogleSheets
+{
+    /// <summary>
+    /// Buffers rows until a page fills, infers column types from those buffered rows, writes the
+    /// header once, then streams the remaining rows.
+    /// </summary>
+    internal abstract class PagedQueryHandler : IApiMethod, IDescribed
+    {
+        private ExpressionList<JsonWriter> pendingRows;
+        private int pageSize;
+        private int rowCount;
+        private IRequestContext context;
+        private bool headerWritten;
+        private string tableName;
+
+        public abstract IApiMethod CreateHandler();
+
+        public void Execute(IRequestContext a)
+        {
+            var q = (SqlParser)a.Hb("query");
+            var conn = (ConnectionHandle)a.Hb("connection");
+
+            // Without a parsed query, the table name comes from the TableName setting.
+            this.tableName = q == null ? a.HY("TableName") : q.GetStatement().GetTableName();
+            this.headerWritten = false;
+
+            this.context = a;
+
+            pendingRows = new ExpressionList<JsonWriter>();
+            // PageSize defaults to 100 when the connection does not set it.
+            pageSize = conn.K("PageSize", 100);
+
+
+            // On a continuation request, rowCount starts above pageSize, so every record is
+            // written straight away and no header is built.
+            if (!ErrorContext.fY(a.HY("rows@next")))
+            {
+                rowCount = pageSize + 1;
+                a.UU(this.CreateHandler(), a.lG(), this, null);
+            }
+            else
+            {
+                // On a first request, a result shorter than one page is flushed here after the
+                // operation ends, and an empty result still writes the header.
+                a.UU(this.CreateHandler(), a.lG(), this, null);
+                FlushPage();
+            }
+        }
+
+        public string GetSourceName()
+        {
+            return null;
+        }
+
+        /// <summary>
+        /// Stores the results to be later set.
+        /// </summary>
+        /// <param name="a"></param>
+        public void AddRecord(JsonWriter a)
+        {
+            // Once rowCount reaches pageSize, FlushPage runs on each record; after the first call
+            // it finds no buffered rows and writes only this record. With a page size of 100, rows
+            // 0 to 99 are buffered and row 100 writes the header.
+            if (rowCount >= pageSize)
+            {
+                FlushPage();
+                WriteRow(a);
+            }
+            else
+            {
+                pendingRows.Add(a);
+            }
+
+            rowCount++;
+        }
+
+        private void WriteHeader()
+        {
+            if (!headerWritten)
+            {
+                // Column types come only from buffered rows, so columns that first appear after
+                // the first page are not described.
+                var header = new ColumnTypeRegistry();
+                {
+                    ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                    try
+                    {
+                        while (oL.MoveNext())
+                        {
+                            var jd = oL.Current;
+                            string[] object_array = jd.HP();
+                            for (int object_idx = 0; object_idx < object_array.Length; object_idx++)
+                            {
+                                string object_item = object_array[object_idx];
+                                {
+                                    header.DetectColumnType(object_item, jd.Hr(object_item));
+                                }
+                            }
+                        }
+                    }
+
+                    finally
+                    {
+                        if (oL != null)
+                        {
+                            ((System.IDisposable)oL).Dispose();
+                        }
+                    }
+                }
+
+                var count = 0;
+                foreach (string k in header.GetColumnOrder())
+                {
+                    // The paging marker is a field, not a data column, so it is never written as a
+                    // column.
+                    if (!ErrorContext.YP(k, "rows@next"))
+                    {
+                        ConnectionHelpers.WriteColumnInfo(this.context, new EvdeFen.Sql.ColumnInfo(count++, this.tableName, this.tableName, k, k, ColumnFactory.X(header.GetTypeName(k)), header.GetLength(k)));
+                    }
+                }
+            }
+
+            // Set even when the header was already written, so the header block never runs a
+            // second time.
+            this.headerWritten = true;
+        }
+
+        private void FlushPage()
+        {
+            this.WriteHeader();
+            this.WritePendingRows();
+        }
+
+        private void WritePendingRows()
+        {
+            {
+                ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                try
+                {
+                    while (oL.MoveNext())
+                    {
+                        JsonWriter itr = oL.Current;
+                        this.WriteRow(itr);
+                    }
+                }
+
+                finally
+                {
+                    if (oL != null)
+                    {
+                        ((IDisposable)oL).Dispose();
+                    }
+                }
+            }
+
+            // Clearing the buffer keeps a later flush from writing the same rows again.
+            pendingRows.Clear();
+        }
+
+        private void WriteRow(JsonWriter a)
+        {
+            // The request row is reset before each write so values from the previous row are not
+            // carried over.
+            this.context.lM().HJ(null);
+            this.context.lM().He(true);
+            this.context.lM().HZ(a.Ha());
+            this.context.lM().bc(a.HY());
+            this.context.le();
+        }
+    }
+}

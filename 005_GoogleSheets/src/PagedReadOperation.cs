@@ -1,0 +1,140 @@
+using System;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Reads rows page by page, either by server tokens or by slicing locally when client paging is
+	/// on.
+	/// </summary>
+	internal abstract class PagedReadOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
+		protected internal JsonObjectMap currentRow=null;
+		protected internal JsonObjectMap request=new JsonObjectMap();
+		protected internal PageProvider pageProvider;
+		protected internal int rowCount=0;
+		protected internal int defaultPageSize;
+		protected internal int pageSize;
+		protected internal string nextPageToken;
+		protected internal string currentOffset;
+		protected internal bool clientSidePaging=false;
+		private bool sendRequest=true;
+		public abstract void BuildRequest();
+		public virtual void Process(IRequestContext context) {
+			Configure3(context);
+			Send();
+		}
+		public virtual void Configure3(IRequestContext context) {
+			Configure(context);
+			N="/";
+			J="get";
+			nextPageToken=dbf.Hr("rows@next");
+			pageProvider=(PageProvider)(object)context.Hb("PageProvider");
+			// Page size defaults to 500 when unset or unparsable.
+			defaultPageSize=pageSize=ErrorContext.YD(dbf.Hr("PageSize"),500);
+			// Client paging needs both the connection setting and subclass support.
+			clientSidePaging=ErrorContext.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
+		}
+		public virtual void Send() {
+			GetSpreadsheetId();
+			if(sendRequest) {
+				this.t(((OperationContext)this).L,dbf,this,base.s);
+			}
+		}
+		protected internal virtual void GetSpreadsheetId() {
+			if(clientSidePaging) {
+				// With client paging and no next token, the next page is served from the page
+				// provider and no request is sent.
+				if(ErrorContext.fY(nextPageToken)) {
+					((PagingHelper)(object)pageProvider).v(pageSize);
+					((PagingHelper)(object)pageProvider).n(ErrorContext.YD(currentOffset,0));
+					pageProvider.aT("foo");
+					sendRequest=false;
+					return;
+				}
+				int[] position={
+							0
+						};
+				// Token is decoded from position 0 into the offset used by the statement below.
+				currentOffset=ErrorContext.fP(PagingHelper.O(nextPageToken,position));
+			} else {
+				// Offset falls back to the previous one and then to "0".
+				currentOffset=ErrorContext.YI(nextPageToken,ErrorContext.YI(currentOffset,"0"));
+			}
+			if(((OperationContext)this).d!=null) {
+				((OperationContext)this).d.SetScanDepth(defaultPageSize);
+				((OperationContext)this).d.SetAlias(currentOffset);
+				((OperationContext)this).d.BuildStatement();
+			}
+			BuildRequest();
+			// Columns with aggregate or delimited paths get extra extraction mappings before the
+			// request is sent.
+			for(int index=0;index<dbg.A();index+=1) {
+				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
+				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
+					string aggregatePath=N+column.GetExtraInfo("other:aggregate");
+					base.s.B(column.GetColumnName(),aggregatePath);
+				}
+				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
+				if(!ErrorContext.fY(delimitedPath)) {
+					base.s.R(column.GetColumnName(),delimitedPath);
+				}
+				OnColumn(column);
+			}
+			if(((OperationContext)this).d!=null) {
+				JsonEnumerator keys=((OperationContext)this).d.GetConditions().n();
+				while(keys.HS()) {
+					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
+					// Filters on mirror columns are copied into request settings under the
+					// lowercase column name.
+					if(filter.GetColumnInfo()!=null&&ErrorContext.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
+						dbf.YT(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
+					}
+				}
+			}
+			dbf.YT("usetransformsink","true");
+			dbf.YT("transform:tableName",((OperationContext)this).M);
+			base.s.bJ(dbh);
+			base.s.F(N);
+			base.s.L(J);
+		}
+
+		public virtual void OnColumn(EvdeFen.Sql.ColumnInfo column) {
+			return;
+		}
+
+		public virtual bool SupportsClientPaging() {
+			return true;
+		}
+
+		public virtual void OnPageStart() {
+			return;
+		}
+
+		public virtual void OnRowRead(JsonWriter row) {
+			return;
+		}
+
+		public virtual void OnRowStart(JsonWriter row) {
+			return;
+		}
+
+		public virtual void OnRowEnd(JsonWriter row) {
+			P.le();
+			return;
+		}
+
+		public virtual void ProcessRow(JsonWriter row) {
+			rowCount++;
+			if(currentRow==null) {
+				// Only the first row is kept in currentRow.
+				currentRow=(JsonObjectMap)(object)row.Ha();
+			}
+			OnRowStart(row);
+			OnRowRead(row);
+			OnRowEnd(row);
+		}
+
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+	}
+}

@@ -1,0 +1,88 @@
+using System;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Runs an UPDATE from a sub-SELECT's rows or from subclass rows; sends and reports only when
+	/// dbh is non-empty.
+	/// </summary>
+	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter{
+		protected internal StringList2<JsonWriter> updateRows=new StringList2<JsonWriter>();
+		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
+		protected internal ResultInfoReader tableSource;
+		protected internal bool singleRowResult=false;
+		protected internal string tableName;
+		public abstract void BuildRows();
+		public virtual void Process(IRequestContext context) {
+			ConfigurePatch(context);
+			ExecutePatch();
+		}
+		public virtual void ConfigurePatch(IRequestContext context) {
+			Configure(context);
+			J="patch";
+			N="/";
+		}
+		public virtual void ExecutePatch() {
+			if(l.GetUpdate().GetSelect()!=null) {
+				tableName=l.GetUpdate().GetSelect().GetTableName();
+				tableSource=((OperationContext)this).u.v();
+				JsonWriter[] rows;
+				try {
+					// An empty source table name gives null rows rather than a lookup.
+					rows=ErrorContext.fY(tableName)?null:tableSource.p(tableName);
+				} catch(Exception ex) {
+					throw new ParameterMissingException(ErrorContext.ar(ex));
+				}
+				HandleRows(rows);
+			} else {
+				BuildRows();
+			}
+			if(!ErrorContext.fY(dbh)) {
+				s.bJ(dbh);
+				s.F(N);
+				s.L(J);
+				this.t(((OperationContext)this).L,dbf,this,s);
+				if(tableSource!=null) {
+					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,P,tableName);
+				} else {
+					if(U.GetCount()>0) {
+						RecordSetExecutor.WriteAffectedRows(P,U.GetCount());
+						RecordSetExecutor.WriteRecords(P,U);
+					} else {
+						if(singleRowResult) {
+							RecordSetExecutor.WriteAffectedRows(P,1);
+						}
+					}
+				}
+			}
+		}
+
+		public virtual void HandleRows(JsonWriter[] rows) {
+			throw new ApiException("Generic Update","You must override this method.");
+		}
+
+		public virtual void PatchRow(JsonWriter row) {
+			throw new ApiException("Generic Update","You must override this method.");
+		}
+
+		/// <summary>
+		/// Rows from a source table are patched; other rows are echoed as output rows.
+		/// </summary>
+		public virtual void ProcessRow(JsonWriter row) {
+			if(tableSource!=null) {
+				PatchRow(row);
+			} else {
+				FlushRows(row);
+			}
+		}
+
+		public virtual void FlushRows(JsonWriter row) {
+			P.le();
+			return;
+		}
+
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+	}
+}

@@ -1,0 +1,58 @@
+namespace GoogleSheets {
+	/// <summary>
+	/// Reads rows in one request; every row passes through begin, read and advance hooks in that
+	/// order.
+	/// </summary>
+	internal abstract class ReadOperation :SheetsConnection,IApiMethod,IRowSource,IDescribed{
+		protected internal int rowCount=0;
+		protected internal string nextRowsLink;
+		public abstract void BuildRequest();
+		public virtual void Process(IRequestContext context) {
+			Configure7(context);
+			Send();
+		}
+		public virtual void Configure7(IRequestContext context) {
+			Configure(context);
+			N="/";
+			J="get";
+			// A continuation link from a previous call, if any, is taken from the request
+			// settings.
+			nextRowsLink=dbf.Hr("rows@next");
+		}
+		public virtual void Send() {
+			BuildRequest();
+			s.bJ(dbh);
+			s.F(N);
+			s.L(J);
+			this.t(((OperationContext)this).L,dbf,this,s);
+		}
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+
+		public virtual void ProcessRow(JsonWriter row) {
+			rowCount++;
+			OnRowBegin(row);
+			OnRowRead(row);
+			AdvanceRow(row);
+		}
+
+		public virtual void OnRowRead(JsonWriter row) {
+			return;
+		}
+
+		public virtual void OnRowBegin(JsonWriter row) {
+			return;
+		}
+
+		/// <summary>
+		/// Advancing closes the current output row, so overrides that skip the base call emit no
+		/// rows.
+		/// </summary>
+		public virtual void AdvanceRow(JsonWriter row) {
+			P.le();
+			return;
+		}
+	}
+}

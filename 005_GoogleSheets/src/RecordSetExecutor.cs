@@ -1,0 +1,86 @@
+using System;
+
+namespace GoogleSheets
+{
+
+	/// <summary>
+	/// Runs an inner operation, counts the records it reports back, then writes the count followed
+	/// by each record.
+	/// </summary>
+	internal class RecordSetExecutor : IApiMethod, IDescribed
+    {
+      private readonly bool defaultToOne;
+
+      private IApiMethod innerOperation;
+
+      private ExpressionList<JsonWriter> records;
+
+      /// <summary>
+      /// Runs the inner operation and writes the affected row count and the collected records.
+      /// </summary>
+      /// <param name="a"/>
+      /// <exception cref="ApiException"/>
+      public void Execute(IRequestContext a)
+        {
+            JsonWriter oTracker = ApiRequestFactory.K();
+            ErrorContext.az(a.lG(), oTracker, false);
+            oTracker.YT("FromRecordsAffected", "true");
+            // Passing this as the listener makes the inner operation call AddRecord for each row.
+            a.xV(this.innerOperation, oTracker, this);
+            // If defaultToOne is set and no records came back, the count written is 1; otherwise
+            // it is the number of records.
+            if (!(this.defaultToOne && this.records.GetCount() == 0))
+            {
+                this.WriteAffectedRows(a, this.records.GetCount());
+            }
+            else
+            {
+                this.WriteAffectedRows(a, 1);
+            }
+            // The affected-row count is written before the records, so it always comes first in
+            // the output.
+            RecordSetExecutor.WriteRecords(a, this.records);
+        }
+
+      public static void WriteRecords(IRequestContext a, ExpressionList<JsonWriter> b)
+        {
+            var oL = b.CreateEnumerator();
+            try
+            {
+                while (oL.MoveNext())
+                {
+                    JsonWriter itr = oL.Current;
+                    ConnectionHelpers.CopyParameters(itr, a.lM());
+                    a.le();
+                }
+            }
+
+            finally
+            {
+                // The enumerator is disposed in finally, so it is released even when copying a
+                // record throws.
+                if (oL != null)
+                {
+                    ((IDisposable)oL).Dispose();
+                }
+            }
+        }
+
+      public static void WriteAffectedRows(IRequestContext context, int count)
+        {
+            JsonWriter header = context.lM();
+            header.YT("@affectedrows", "" + count);
+            context.le();
+        }
+
+        public string GetSourceName()
+        {
+            return null;
+        }
+
+        public void AddRecord(JsonWriter a)
+        {
+            this.records.Add(a);
+        }
+	}
+}

@@ -1,0 +1,39 @@
+namespace GoogleSheets {
+	/// 
+	/// Summary description for RenameSheetAction.
+	/// 
+	internal class RenameSheetAction : SheetsConnection, IApiMethod {
+	private IRequestContext oEContext;
+          public string GetDescription() {	 string W=null;
+	return W;
+	}
+		public void Execute(IRequestContext context) 	{ //main 
+			this.oEContext = context;
+			JsonWriter request = context.lo();
+			ErrorContext.az(context.lG(), request, false);
+
+            // The sheet is looked up in the destination spreadsheet, because this is called after
+            // a copy.
+            dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + context.HY("DestinationSpreadsheetId") + ":batchUpdate";
+
+            BatchBuilder json = new BatchBuilder();
+            json.h("/json/includeSpreadsheetInResponse", "false", CategoryCatalog<CategoryKind>.y);
+            json.h("/json/requests[0]/updateSheetProperties/properties/title", context.HY("sheetname"), CategoryCatalog<CategoryKind>.G);
+            json.h("/json/requests[0]/updateSheetProperties/properties/sheetId", context.HY("sheetid"), CategoryCatalog<CategoryKind>.G);
+            // Limits the update to the title, so other sheet properties stay as they are.
+            json.h("/json/requests[0]/updateSheetProperties//fields", "title", CategoryCatalog<CategoryKind>.G);
+
+
+            request.YT("url", dbh);
+            request.YT("requesttype", "post");
+            request.YT("postdata", json.ToString());
+
+            oEContext.aM(new ResultStep(), request);
+
+            
+        }//main
+
+
+	}
+
+}

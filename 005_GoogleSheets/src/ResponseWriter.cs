@@ -1,0 +1,51 @@
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Buffers the whole raw response and writes it as one "response" value when Finish runs.
+	/// </summary>
+	internal class ResponseWriter : OutputWriter
+	{
+		protected internal ByteBuffer2 content = new ByteBuffer2();
+		private bool writeResponse = true;
+		public ResponseWriter(IRequestContext c)
+			: base(c)
+		{
+		}
+
+		public override void ProcessHeader(string a)
+		{
+		}
+
+		public override void Initialize(IRequestContext c)
+		{
+		}
+
+		public override void Attach(object a)
+		{
+		}
+
+		public override void PostInitialize()
+		{
+		}
+
+		public override void WriteChars(char[] a, int b, int c)
+		{
+			// The text is appended chunk by chunk, so a chunk can end partway through a character.
+			content.AppendString(new string(a, b, c));
+		}
+
+		public override void Finish()
+		{
+			if (this.writeResponse)
+			{
+				this.Request.lM().He(true);
+				// TrimIncompleteCharacter drops a trailing partial character left by the chunked
+				// appends.
+				this.Request.ar(ResponseKey, this.content.TrimIncompleteCharacter());
+				this.Request.le();
+			}
+		}
+
+		public static string ResponseKey = "response";
+	}
+}

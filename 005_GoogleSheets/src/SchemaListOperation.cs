@@ -1,0 +1,56 @@
+using System.Collections.Generic;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Like SchemaReadOperation but subclasses build the request and rows arrive through ProcessRow
+	/// before writing.
+	/// </summary>
+	internal abstract class SchemaListOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
+		protected internal IList<TableDescriptor> schemaList=new ExpressionList<TableDescriptor>();
+		public abstract void BuildRequest();
+		public abstract void ProcessRow(JsonWriter row);
+		public virtual void Process(IRequestContext context) {
+			Configure6(context);
+			Send();
+			WriteSchemaRows();
+		}
+		public virtual void Configure6(IRequestContext context) {
+			base.Configure(context);
+			J="get";
+			N="/";
+		}
+		public virtual void Send() {
+			BuildRequest();
+			base.s.bJ(dbh);
+			base.s.F(N);
+			base.s.L(J);
+			this.t(((OperationContext)this).L,dbf,this,base.s);
+		}
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+
+		public virtual void WriteSchemaRows() {
+			System.Collections.Generic.IEnumerator<TableDescriptor> schemaEnumerator=schemaList.GetEnumerator();
+			try {
+				while(schemaEnumerator.MoveNext()) {
+					TableDescriptor schema=schemaEnumerator.Current;
+					P.ar("SchemaName",schema.SchemaName());
+					P.ar("TableName",schema.TableName());
+					P.ar("Description",schema.Description());
+					JsonEnumerator keys=schema.Properties().F();
+					while(keys.HS()) {
+						string key=(string)keys.HQ();
+						P.ar(key,(string)schema.Properties().O(key));
+					}
+					P.le();
+				}
+			} finally {
+				if(schemaEnumerator!=null) {
+					schemaEnumerator.Dispose();
+				}
+			}
+		}
+	}
+}

@@ -1,0 +1,56 @@
+using System;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Loads schemas, sends the request, then writes one row per collected schema in that order.
+	/// </summary>
+	internal abstract class SchemaReadOperation :SheetsConnection,IApiMethod,IDescribed{
+		protected internal ExpressionList<TableDescriptor> schemas=new ExpressionList<TableDescriptor>();
+		public abstract void LoadSchemas();
+		public abstract void ProcessRow(JsonWriter row);
+		public virtual void Process(IRequestContext context) {
+			Configure5(context);
+			SendRequest();
+			WriteSchemaRows();
+		}
+		public virtual void Configure5(IRequestContext context) {
+			base.Configure(context);
+			J="get";
+			N="/";
+		}
+		public virtual void SendRequest() {
+			LoadSchemas();
+			base.s.bJ(dbh);
+			base.s.F(N);
+			base.s.L(J);
+			this.t(((OperationContext)this).L,dbf,this,base.s);
+		}
+		public virtual void WriteSchemaRows() {
+			ItemEnumerator<TableDescriptor> schemaEnumerator=schemas.CreateEnumerator();
+			try {
+				while(schemaEnumerator.MoveNext()) {
+					TableDescriptor schema=schemaEnumerator.Current;
+					P.ar("SchemaName",schema.SchemaName());
+					P.ar("TableName",schema.TableName());
+					P.ar("Description",schema.Description());
+					// Properties must not be null; each key becomes a column.
+					JsonEnumerator keys=schema.Properties().F();
+					while(keys.HS()) {
+						string key=(string)keys.HQ();
+						P.ar(key,(string)schema.Properties().O(key));
+					}
+					P.le();
+				}
+			} finally {
+				if(schemaEnumerator!=null) {
+					((IDisposable)schemaEnumerator).Dispose();
+				}
+			}
+		}
+
+		public string GetTag() {
+			string tag=null;
+			return tag;
+		}
+	}
+}

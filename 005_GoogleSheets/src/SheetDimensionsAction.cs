@@ -1,0 +1,61 @@
+namespace GoogleSheets {
+   ///
+   /// Summary description for SheetDimensionsAction.
+   /// 
+   internal class SheetDimensionsAction:IApiMethod	{
+
+		
+      public string GetDescription() {	 string W=null;
+	return W;
+	}
+
+		 /// <summary>
+		 /// Resizes a sheet grid. The field mask limits the update to columnCount and rowCount, so
+		 /// other sheet properties are left unchanged.
+		 /// </summary>
+		 public void Execute(IRequestContext olEContext) 	{ //main 
+            string sOrientation = olEContext.HY("Orientation");
+            string sSpreadsheetId = olEContext.HY("SpreadSheetId");
+            string sSheetId = olEContext.HY("SheetId");
+            string sColumnCount = olEContext.HY("ColumnCount");
+            string sRowCount = olEContext.HY("RowCount");
+
+            BatchBuilder json = new BatchBuilder();
+            json.p("/json/requests[0]/updateSheetProperties/properties/sheetId", sSheetId);
+            json.h("/json/requests[0]/updateSheetProperties/fields", "gridProperties.columnCount,gridProperties.rowCount", CategoryCatalog<CategoryKind>.G);
+            // With ROWS orientation the counts are used as given; any other value swaps them, so
+            // rows and columns trade places.
+            if (ErrorContext.YP(sOrientation, "ROWS")) {
+                json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/columnCount", sColumnCount);
+                json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sRowCount);
+            } else {
+                json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/columnCount", sRowCount);
+                json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sColumnCount);
+            }
+
+            JsonWriter ojDCxt = olEContext.lo();
+            ErrorContext.az(olEContext.lG(), ojDCxt, false);
+            ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
+            ojDCxt.YT("postdata", json.ToString());
+            ojDCxt.YT("requesttype", "post");
+            // Unlike the actions above, this one registers no OnResponse callback.
+            olEContext.aM(new ResultStep(), ojDCxt);
+        }
+
+        /// <summary>
+        /// Lets another action start a resize by copying its connection settings into a new context
+        /// and filling in the four inputs. Orientation is not set, so the swapped branch applies.
+        /// </summary>
+        public static void Dispatch(IRequestContext ctx, JsonWriter ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
+            JsonWriter o = ctx.lo();
+            ErrorContext.az(ojDcxt, o, false);
+            o.YT("SpreadSheetId", spreadsheetID);
+            o.YT("SheetId", sheetId);
+            o.YT("ColumnCount", columnCount);
+            o.YT("RowCount", rowCount);
+            ctx.aM(new SheetDimensionsAction(), o);
+
+        }
+
+    }
+}

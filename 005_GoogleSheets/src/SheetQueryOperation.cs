@@ -1,0 +1,445 @@
+using System;
+using System.Data.Common;
+using System.Security.Cryptography;
+using System.Collections.Generic;
+
+namespace GoogleSheets
+{
+    internal class SheetQueryOperation : GoogleSheetsBase, IApiMethod, IEntryListener, IResponseHandler, ICallbackHandler
+    {
+        // googleSheetQuery
+        private JsonReader jsonReader;
+        private ByteBuffer2 responseBuffer = null;
+        private FeedClient feedClient = null;
+        private ApiException pendingError = null;
+
+        public static string OperationName = "sheetquery";
+
+        public void Execute(IRequestContext context)
+        {
+            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            Config = context;
+
+            string query, visApiLink, token;
+
+            // get the query string
+            query = context.HY("query");
+
+            // get the visualization API link
+            visApiLink = context.HY("visapilink");
+
+            // access token
+            token = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
+
+            // query without visapilink
+            if (ErrorContext.fY(visApiLink))
+            {
+                QueryListFeed(context, query, token);
+            }
+            else
+            {
+                if (!ErrorContext.fY(query))
+                {
+                    // Call HTTP request.
+                    QueryVisualizationApi(context, visApiLink, query, token);
+                }
+                else
+                {
+                    throw ErrorFactory2.j("QueryException", "The query string must be specified while visapilink is specified.");
+                }
+            }
+        }
+
+        private void QueryListFeed(IRequestContext context, string query, string token)
+        {
+            // get the spreadsheet name
+            string name = context.HY("name");
+
+            // get the sheetname
+            string sheetName = context.HY("sheetname");
+
+            // IsReverseOrder
+            string reverse = context.HY("reverse").ToLower();
+
+            // get the sorted column
+            string orderBy = context.HY("orderby");
+
+            // get the max results
+            string maxResults = context.HY("maxresults");
+
+            // get the start result
+            string start = context.HY("start");
+
+            // Get the worksheet id
+            string worksheetId = context.HY("id");
+
+            // Get the row id
+            string rowId = ErrorContext.YI(context.HY("rowid"), "");
+
+            // Get the listfeed
+            string listFeed = context.HY("listfeed");
+
+            // Get the feedlink
+            string feedLink = context.HY("feedlink");
+
+            // feed link
+            string url = "";
+
+            // use specified listfeed or row id
+            if (!ErrorContext.fY(listFeed))
+            {
+                url = listFeed;
+            }
+            else if (!ErrorContext.fY(rowId))
+            {
+                url = rowId;
+            }
+            else if (!ErrorContext.fY(worksheetId))
+            {
+                url = worksheetId.Replace("/worksheets/", "/list/") + "/private/full";
+            }
+            else
+            {
+                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
+                {
+                    // get the list feed url
+                    url = base.GetAuthToken(context, token);
+                    if (ErrorContext.fY(url))
+                        throw ErrorFactory2.j("QueryException", "The specified spreadsheet or worksheet cannot be found.");
+                }
+                else
+                {
+                    throw ErrorFactory2.j("QueryException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.");
+                }
+            }
+
+            // append the start row and other filter information
+            // only if no row id is specified
+            if (ErrorContext.fY(rowId))
+            {
+                url = url + "?start-index=" + ErrorContext.fV(start) + "&reverse=" + ErrorContext.fV(reverse);
+                if (!ErrorContext.fY(orderBy))
+                {
+                    url = url + "&orderby=" + ErrorContext.fV(orderBy);
+                }
+                if (!ErrorContext.fY(maxResults))
+                {
+                    url = url + "&max-results=" + ErrorContext.fV(maxResults);
+                }
+                if (!ErrorContext.fY(query))
+                {
+                    url = url + "&sq=" + ErrorContext.fV(query);
+                }
+            }
+
+            // Initialize XReader control
+            feedClient = new FeedClient(context);
+            feedClient.n(this);
+            feedClient.R(true);
+            feedClient.d(true);
+
+            // Prepare DataDictionary for the XReader control
+            JsonObjectMap map = new JsonObjectMap();
+            if (ErrorContext.fY(context.HY("rowid")))
+            {
+                // parent element will be <feed>
+                map.p("/feed/entry@etag", "etag");
+                map.p("/feed/entry/link@href", "rowlink");
+                map.p("/feed/entry/id'", "rowid");
+            }
+            else
+            {
+                // parent element will be <entry>
+                map.p("/entry@etag", "etag");
+                map.p("/entry/link@href", "rowlink");
+                map.p("/entry/id'", "rowid");
+            }
+            feedClient.h(map, (ErrorContext.fY(context.HY("rowid"))) ? "/feed/entry" : "/entry", true);
+            feedClient.K(true);
+
+            responseBuffer = new ByteBuffer2();
+
+            // Send HTTP GET request to the Google server to get the data
+            SendRequestWithProgress(GoogleServiceBase.GetAction, null, token, url, "3.0", this);
+
+            if (pendingError != null)
+                throw pendingError;
+
+            feedClient.t();
+        }
+
+        public void Consume(ExpressionList<JsonWriter> rows) {}
+
+        public void PrepareRowOutput(IRequestContext context)
+        {
+            JsonWriter row = context.lM();
+            if (!ErrorContext.fY(row.Hr("")))
+            {
+                row.YT("ggl:rowid", row.Hr(""));
+                row.HJ("");
+            }
+
+            // Find out the order of the elements (columns) 
+            for (int j = 0; j < row.HG("xml:repeatelementorder"); j++)
+            {
+                if (row.Yk("xml:repeatelementorder", j).StartsWith("gsx:"))
+                {
+                    string element = row.Yk("xml:repeatelementorder", j);
+                    row.YQ("ggl:columnorder", element.Substring(element.IndexOf(":") + 1));
+                }
+            }
+
+            context.le();
+        }
+
+        private void QueryVisualizationApi(IRequestContext context, string visApiLink, string query, string token)
+        {
+            // Construct the request URL
+            string url = visApiLink + "&tq=" + ErrorContext.fV(query);
+            // Send HTTP GET request to the Google server to get the data
+            string response = SendRequest(GoogleServiceBase.GetAction, null, token, url);
+            if (!ErrorContext.fY(response))
+            {
+                // Remove the unnecessary function part not needed by the JSON format
+                response = StringHelper.Substring(response, 39, response.Length - 2);
+                string json = QuoteJsonKeys(response);
+
+                try
+                {
+                    // Initialize the JSON parsing control.
+                    jsonReader = new JsonReader();
+                    jsonReader.m(true);
+                    jsonReader.F("CacheContent=true");
+                    jsonReader.F("ReturnRawString=false");
+
+                    // Load the result data
+                    jsonReader.m(json);
+
+                    // Get the result message
+                    string status = GetJsonValue("/json/", "status");
+
+                    // Throw error if there is any
+                    if (StringHelper.K(status, "error"))
+                    {
+                        string message = GetJsonValue("/json/errors/[1]/", "message");
+                        string detailedMessage = GetJsonValue("/json/errors/[1]/", "detailed_message");
+                        throw new ParameterMissingException(message + ": " + detailedMessage);
+                    }
+
+                    // Get the number of columns
+                    jsonReader.J("/json/table/cols/");
+
+                    // A string used to store the order of columns
+                    DescriptionBuilder columnIds = new DescriptionBuilder();
+                    int columnCount = jsonReader.k();
+                    string[] labels = new string[columnCount];
+                    for (int j = 0; j < columnCount; j++)
+                    {
+                        labels[j] = GetJsonValue("/json/table/cols/[" + (j + 1) + "]/", "label").Replace(" ", "");
+                        columnIds.bH(GetJsonValue("/json/table/cols/[" + (j + 1) + "]/", "id") + ":" + labels[j] + ", ");
+                    }
+                    // remove the link ','
+                    string columnIdText = StringHelper.q(columnIds, 0, columnIds.K() > 0 ? columnIds.K() - 2 : 0);
+
+                    // Collect the values of all rows
+                    jsonReader.J("/json/table/rows/");
+                    int rowTotal = jsonReader.k();
+                    for (int i = 0; i < rowTotal; i++)
+                    {
+                        // A string used to store the column=value of the row
+                        DescriptionBuilder content = new DescriptionBuilder();
+                        for (int j = 0; j < labels.Length; j++)
+                        {
+                            // Get the data of a column
+                            string cell = GetJsonValue("/json/table/rows/[" + (i + 1) + "]/c/[" + (j + 1) + "]/", "f");
+                            if (ErrorContext.fY(cell))
+                            {
+                                cell = GetJsonValue("/json/table/rows/[" + (i + 1) + "]/c/[" + (j + 1) + "]/", "v");
+                            }
+
+                            if (!ErrorContext.fY(cell))
+                            {
+                                content.bH(labels[j] + ":" + cell + ", ");
+                            }
+
+                            // Put them in the Content
+                            context.ar("gsx:" + labels[j], cell);
+                        }
+                        // remove the link ','
+                        string contentText = StringHelper.q(content, 0, content.K() > 0 ? content.K() - 2 : 0);
+
+                        context.ar("columnids", columnIdText);
+                        context.ar("content", contentText);
+                        Publish("Google worksheet query result " + (i + 1), null);
+                    }
+                }
+                catch (Exception ex)
+                {
+                    throw new ParameterMissingException(ex.Message + "\r\n" + response);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Get the JSON value
+        /// </summary>
+        private string GetJsonValue(string path, string name)
+        {
+            string value = "";
+            try
+            {
+                jsonReader.J(path + name);
+                value = jsonReader.E();
+            }
+            catch (Exception) { }
+            return value;
+        }
+
+        /// <summary>
+        /// Parse the string that contains ':' but not between ""
+        /// So we can add quote before ':'
+        /// There are some ',' in the string - so split level by [] or {}
+        /// using Split function with ',' will cause error
+        /// </summary>
+        private string QuoteJsonKeys(string text)
+        {
+            DescriptionBuilder builder = new DescriptionBuilder();
+            string[] parts = ErrorContext.KY(text.Replace("'", "\"").Replace("[,", "[\"\","), ",");
+            AppendQuotedKey(builder, parts[0]);
+            for (int i = 1; i < parts.Length; i++)
+            {
+                builder.bH(",");
+                AppendQuotedKey(builder, parts[i]);
+            }
+            return builder.ToString();
+        }
+
+        private void AppendQuotedKey(DescriptionBuilder builder, string part)
+        {
+            if (ErrorContext.fY(part))
+            {
+                return;
+            }
+
+            // Use ':' to separate the key and value
+            int colon = part.IndexOf(":");
+            int quote = part.IndexOf("\"");
+
+            if (colon > 0 && (quote < 0 || quote > colon))
+            {
+                for (int i = 0; i < colon; i++)
+                {
+                    if (!IsBracket(part[i]))
+                    {
+                        // Quote the key that follows the opening brackets
+                        builder.bH(StringHelper.Substring(part, 0, i)).bH("\"").bH(StringHelper.Substring(part, i, colon)).bH("\"").bH(":");
+                        AppendQuotedKey(builder, StringHelper.L(part, colon + 1));
+                        break;
+                    }
+                }
+            }
+            else
+            {
+                builder.bH(part);
+            }
+        }
+
+        private bool IsBracket(char c)
+        {
+            switch (c)
+            {
+                case '{':
+                case '}':
+                case '[':
+                case ']':
+                    return true;
+
+                default:
+                    return false;
+            }
+        }
+
+        // Callback interface members that this operation does not use.
+        public void OnIntText(int code, string text) { }
+        public void OnMessage(string name, int code, string text) { }
+        public void OnIndexedText(int index, string text) { }
+        public void OnCode(int code) { }
+        public void AddError(int code, string message) { }
+        public void OnDetail(string name, string value) { }
+        public void OnNamedFlags(string name, bool[] flags) { }
+        public void ValidateCertificate(byte[] certificate, string subject, string issuer, string status, bool[] accept) { }
+        public void AddStatus(string status) { }
+        public void OnFullRecord(string field1, string field2, string field3, string field4, string field5, bool flag) { }
+        public void OnFinish(int code) { }
+        public void OnNamedCount(string name, int count, string text) { }
+        public void OnIndexedPair(int index, string name, string value) { }
+
+
+        public void OnDataChunk(int kind, long offset, int length, byte[] data)
+        {
+            if (kind == 1)
+            {
+                try
+                {
+                    // Hand the binary data to the XML reading control.
+                    responseBuffer.AppendBytes(data);
+                    feedClient.B(responseBuffer.TrimIncompleteCharacter());
+                }
+                catch (ApiException ex)
+                {
+                    pendingError = ex;
+                }
+            }
+        }
+
+        public string GetDescription()
+        {
+            DescriptionBuilder builder = new DescriptionBuilder();
+            builder.bH("<mirorel:info desc='Query rows in a Google worksheet.'>");
+            builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+            builder.bH(GoogleSheetsBase.GsxNamespaceDeclaration);
+            builder.bH(GoogleServiceBase.AuthTokenInputXml);
+            builder.bH(GoogleServiceBase.EmailInputXml);
+            builder.bH(GoogleServiceBase.PasswordInputXml);
+            builder.bH(GoogleServiceBase.MaxResultsInputXml);
+            builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+            builder.bH("<input name=listfeed" +
+                "      desc='The listfeed of the worksheet that you are updating. This can be obtained from the googleSheetListWorksheets operation. If you know the listfeed, enter it to avoid the extra requests to the server. If left empty, the &apos;name&apos; and &apos;sheetname&apos; or id are required.'/>");
+            builder.bH("<input  name=name" +
+                "         desc='The spreadsheet name.' />");
+            builder.bH("<input  name=sheetname" +
+            "    desc='The worksheet name.'  default='sheet1' />");
+            builder.bH("<input  name=id" +
+                "           desc='The ID of the worksheet that you are searching. This can be obtained from the googleSheetListWorksheets operation. If you know the feed link, enter it to avoid the extra trips to the server. If left empty, both the spreadsheet and worksheet names or visapilink are required.'/>");
+            builder.bH("<input  name=rowid" +
+            "        desc='The ID of the row in the worksheet that you are searching.'/>");
+            builder.bH("<input  name=visapilink" +
+            "   desc='The Google visualization API link for the worksheet. This can be obtained from the googleSheetListWorksheets operation. If visapilink is specified, you can query sheets by similar SQL language and the query string must be specified.'/>");
+            builder.bH("<input  name=query" +
+                "        desc='The query string that specifies the columns to query, the binary operators and the values. Supported binary operators include; &apos;=&apos;, &apos;&lt;&gt;&apos;, &apos;&lt;&apos;, &apos;&gt;&apos;, &apos;and&apos; and &apos;or&apos;. Leave it empty to get all rows. If visapilink is specified. This must be specified and you can query sheets by similar SQL language. e.g. \"select *\", \"select A, B where A = 100\". You can get columns by specifying column id, e.g. \"A\", \"B\", \"C\", \"D\"... or \"*\". More language detail you can obtain from \"http://code.google.com/apis/chart/interactive/docs/querylanguage.html\".' />");
+            builder.bH("<input  name=start" +
+                "        desc='The index of the first result to return.' default='1' />");
+            builder.bH("<input  name=reverse" +
+            "      desc='Enter &apos;TRUE&apos; if you want results sorted in descending order by row number. Otherwise, they will be returned in ascending order.' default='FALSE' values='FALSE,TRUE' />");
+            builder.bH("<input  name=orderby" +
+                "      desc='Enter column name if you want results ordered by that column. By default, results are returned in the same order as they appear in the worksheet.' />");
+            builder.bH(GoogleServiceBase.ShareAuthTokenInputXml);
+            builder.bH("<output name=content" +
+                "      desc='The contents of the row (expect the first column).'/>");
+            builder.bH("<output name=rowlink" +
+                "      desc='The link for the particular row. This can be used for updating/deleting the row.'/>");
+            builder.bH("<output name=title" +
+                "        desc='The contents of the first column of the row.'/>");
+            builder.bH("<output name=updated" +
+                "      desc='Date and time the row was last updated.'/>");
+            builder.bH("<output name=columnids" +
+            "    desc='Each column id and column label [id:label]. This only be output when the visapilink is specified.'/>");
+            builder.bH("<output name=columnOrder#" +
+            " desc='List of columns in order that the appear in the spreadsheet.' />");
+            builder.bH("<output name=gsx:*" +
+            "        desc='Other output determined by the column headers in the worksheet.'/>");
+            builder.bH("</mirorel:info>");
+            return builder.ToString();
+        }
+    }
+}

@@ -1,0 +1,149 @@
+using EvdeFen;
+using EvdeFen.Sql;
+using GoogleSheets;
+using System;
+
+namespace GoogleSheets
+{
+  /// <summary>
+  /// Base class for deletes. Subclasses must supply the delete-all logic and per-row deletion; the
+  /// default row methods here throw.
+  /// </summary>
+  internal abstract class SheetsDeleteCommand : SheetsConnection, IWriter, IDescribed, IApiMethod
+  {
+    #region Members
+    //String building
+    protected internal ResultInfoReader DataClient;
+    protected internal string TargetTableName;
+
+    protected internal StringList2<JsonWriter> ResultRows = new StringList2<JsonWriter>();
+    protected internal EvdeFen.Sql.ColumnInfo[] Columns = null;
+
+    protected internal bool ReportSingleRow = false;
+    #endregion //Members
+
+    #region Methods
+    //Deletes
+    public abstract void DeleteAllRows();
+
+    public virtual void Execute(IRequestContext context)
+    {
+      ConfigureDelete(context);
+      RunDelete();
+    }
+
+    public virtual void ConfigureDelete(IRequestContext context)
+    {
+     this.Configure(context);
+      J = "delete";
+      base.N = "/"; //No additional URL parameters needed.
+    }
+
+    public virtual void RunDelete()
+    {
+      // A DELETE with a sub-SELECT deletes the rows of the target table one at a time; otherwise
+      // every row is deleted.
+      bool check = l.GetDelete().GetSelect() == null;
+
+      if (!check)
+      {
+        //Select Query
+        TargetTableName = l.GetDelete().GetSelect().GetTableName();
+        DataClient = ((OperationContext)this).u.v(); //Connection metadata object.
+
+        JsonWriter[] rows;
+        try
+        {
+          // An empty target table name gives null rows instead of a lookup.
+          rows = ErrorContext.fY(TargetTableName) ? null : DataClient.p(TargetTableName); //To get all of the column (meta) info associated with the table.
+        }
+        catch (System.Exception ex)
+        {
+          throw new ParameterMissingException(ChecksumException.h(ex));
+        }
+        this.DeleteRows(rows);
+      }
+      else
+      {
+        DeleteAllRows();
+      }
+
+      s.bJ(dbh); //Form fields.
+      s.F(base.N); //URL parameters.
+      s.L(J); //Method
+
+      this.t(base.L, dbf, this, s); //Build the request body.
+
+      // DataClient is set only on the sub-SELECT path, so it decides whether per-row results are
+      // written or the affected-row count is reported.
+      check = DataClient == null;
+
+      if (!check)
+      {
+        SqlApiHelpers.WriteResultInfo(Columns, DataClient, ResultRows, P, TargetTableName);
+      }
+      else
+      {
+        check = U.GetCount() <= 0;
+
+        if (!check)
+        {
+          RecordSetExecutor.WriteAffectedRows(P, U.GetCount());
+          RecordSetExecutor.WriteRecords(P, U);
+        }
+        else
+        {
+          // When no rows are returned, one affected row is reported only if ReportSingleRow is
+          // set.
+          check = !ReportSingleRow;
+
+          if (!check)
+          {
+            RecordSetExecutor.WriteAffectedRows(P, 1);
+          }
+        }
+      }
+    }
+
+    public virtual void DeleteRows(JsonWriter[] rows)
+    {
+      throw new ApiException("Generic Delete", "You must override this method.");
+    }
+
+    public virtual void DeleteRow(JsonWriter row)
+    {
+      throw new ApiException("Generic Delete", "You must override this method.");
+    }
+
+    /// <summary>
+    /// Rows are deleted only once the sub-SELECT path has set DataClient; otherwise they are
+    /// skipped.
+    /// </summary>
+    public virtual void HandleRow(JsonWriter row)
+    {
+      bool check = DataClient == null;
+
+      if (!check)
+      {
+        this.DeleteRow(row);
+      }
+      else
+      {
+        this.SkipRow(row);
+      }
+    }
+
+    public virtual void SkipRow(JsonWriter row)
+    {
+      P.le();
+    }
+
+    //Serializer layer
+    public string GetPageToken()
+    {
+      string token = null;
+      return token;
+    }
+    #endregion //Methods
+  }
+}

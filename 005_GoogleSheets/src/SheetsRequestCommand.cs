@@ -1,0 +1,37 @@
+using System.Web;
+using EvdeFen;
+using EvdeFen.Sql;
+using GoogleSheets;
+
+namespace GoogleSheets
+{
+  internal abstract class SheetsRequestCommand : SheetsConnection, IApiMethod
+  {
+    /// <summary>
+    /// The order is: configure, send the request, then release connection entries. Settings must be
+    /// loaded before rows are appended.
+    /// </summary>
+    public virtual void Execute(IRequestContext context)
+    {
+      this.Configure(context);
+      AppendRows();
+      SqlApiHelpers.ReleaseConnectionEntries(context, new KeyIndexMap<string, ApiValueList>(), new object(), true);
+    }
+
+    public override void InitializeHandlers()
+    {
+    }
+
+    public virtual void AppendRows()
+    {
+      this.P.aM(new ConnectionIdEvent(), dbf); //GET
+    }
+
+    //Serializer layer
+    public string GetPageToken()
+    {
+      string token = "";
+      return token;
+    }
+  }
+}

@@ -1,0 +1,155 @@
+using System;
+using GoogleSheets;
+
+namespace GoogleSheets
+{
+	/// <summary>
+	/// Shared base for the task operations: the service id, base URL, JSON media type, error
+	/// unwrapping and a small JSON writer.
+	/// </summary>
+	internal class TasksApiBase : GoogleServiceBase
+	{
+		public static string ServiceId = "cl";
+		public static string TasksBaseUrl = "https://www.googleapis.com/tasks/v1/";
+		public static string JsonMediaType = "application/json";
+
+		protected internal JsonReader JsonReader = null;
+		
+		public TasksApiBase()
+            : base()
+        {
+			SetUseSharedAuth(true);
+		}
+		
+		/// <summary>
+		/// Returns "" whenever the path is missing or reading fails, so callers cannot tell an
+		/// absent value from an empty one.
+		/// </summary>
+		protected internal string ReadString(string path)
+        {
+			try
+			{
+                this.JsonReader.J(path);
+                return this.JsonReader.E();
+			}
+			catch (System.Exception) {}
+			
+			return "";
+		}
+		
+		/// <summary>
+		/// Always throws. A JSON error body is turned into " name:value" pairs from /json/error;
+		/// any other message is rethrown as is.
+		/// </summary>
+		protected internal void ThrowApiError(System.Exception exception)
+        {
+            string message;
+            DescriptionBuilder details;
+            int index;
+            string name;
+            string value;
+
+            message = exception.Message.Trim();
+
+            // Only a message that is wholly one JSON object is parsed, e.g. {"error":{...}};
+            // anything else falls through to the plain rethrow.
+            if (message.StartsWith("{") && message.EndsWith("}")) {
+              try {
+                this.JsonReader = new JsonReader();
+                this.JsonReader.m(true);
+                this.JsonReader.F("CacheContent=true");
+                this.JsonReader.m(message);
+                this.JsonReader.J("/json/error");
+                details = new DescriptionBuilder();
+                for (index = 0; index < this.JsonReader.k(); index++) {
+                  name = this.JsonReader.g(index);
+                  value = this.JsonReader.h(index);
+                  if (!ErrorContext.fY(value))
+                  {
+                    details.bH(" ").bH(name).bH(":").bH(value);
+                  }
+                }
+
+                // This is thrown inside the try but is not a JsonException, so it leaves the
+                // method; only a parse failure falls through to line 682.
+                throw new ParameterMissingException("error: " + details.ToString());
+              }
+              catch (JsonException) {}
+            }
+
+			throw new ParameterMissingException(exception);
+		}
+		
+		/// <summary>
+		/// Builds the request JSON. A null or empty map gives "{}"; values of any other type write
+		/// only the key and colon, leaving invalid JSON.
+		/// </summary>
+		protected internal string SerializeJson(JsonObjectMap map)
+        {
+            DescriptionBuilder builder;
+            JsonEnumerator keys;
+            string key;
+            object item;
+            string text;
+            JsonObjectMap childMap;
+            ObjectList list;
+            int index;
+            object element;
+            string result;
+
+            builder = new DescriptionBuilder();
+            builder.bH("{");
+            if (map != null && map.A() > 0) {
+              keys = map.F();
+              while (keys.HS()) {
+                key = (string) keys.HQ();
+                builder.bH(ErrorContext.fk(key)).bH(":");
+                item = map.O(key);
+                if (item is string) {
+                  text = (string) item;
+                  builder.bH(ErrorContext.fk(text));
+                }
+                else if (item is bool || item is int || item is double) {
+                  builder.bH(item);
+                }
+                else if (item is JsonObjectMap) {
+                  childMap = (JsonObjectMap) item;
+                  builder.bH(SerializeJson(childMap));
+                }
+                else if (item is ObjectList) {
+                  list = (ObjectList) item;
+                  builder.bH("[");
+                  for (index = 0; index < list.R(); index ++) {
+                    element = list.s(index);
+                    if (element is string) {
+                      builder.bH(ErrorContext.fk((string) element));
+                    }
+                    else if (element is bool || element is int || element is double) {
+                      builder.bH(element);
+                    }
+                    else if (element is JsonObjectMap) {
+                      builder.bH(SerializeJson((JsonObjectMap) element));
+                    }
+                    // The comma is skipped after the last element, so a list of 3 items gives
+                    // "[a,b,c]".
+                    if (index != list.R() - 1) {
+                      builder.bH(",");
+                    }
+                  }
+                  builder.bH("]");
+                }
+                // The comma goes in only when another key follows, so no trailing comma is
+                // written.
+                if (keys.HS())
+                {
+                  builder.bH(",");
+                }
+              }
+            }
+            builder.bH("}");
+            result = builder.ToString();
+            return result;
+		}
+
+	}
+}

@@ -1,0 +1,134 @@
+using System.Collections.Generic;
+
+namespace GoogleSheets
+{
+  /// <summary>
+  /// Reads the current group, applies the requested changes to it, and sends the whole entry back,
+  /// so fields not given as input keep their stored values.
+  /// </summary>
+  class UpdateContactGroup : ContactsFeedClient,IApiMethod
+  {
+
+    public   void Execute(IRequestContext context)
+    {
+      int index;
+      string propertyName,propertyValue;
+      ExtendedPropertyType propertyType;
+      if(ErrorContext.s())
+         ErrorContext.OU(context,null);
+
+      // parse input
+      agt=context;
+      string authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
+      
+      string editLink=context.HY("editlink");
+
+      // The group is fetched through its edit link first; an empty response is treated as not
+      // found.
+      string response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,editLink,"3.0");
+      if(ErrorContext.fY(response))
+        throw ErrorFactory2.j("ContactGroupUpdateException","The contact group specified cannot be found.");
+
+      Reader=new FeedCacheSettings();
+      Reader.oc(true);
+      Reader.ow("CacheContent=true");
+      Reader.oT(response);
+
+      ContactGroup group=ParseGroup(context,"/entry");
+
+      string etag=context.HY("etag");
+      JsonObjectMap headers=new JsonObjectMap();
+      // A given etag makes the update fail if the group changed since it was read; without one,
+      // "*" matches any version and the update overwrites.
+      if(!ErrorContext.fY(etag))
+      {
+        headers.p("If-Match",etag);
+      }//if
+      else
+      {
+        headers.p("If-Match","*");
+      }
+
+      string groupName=context.HY("group");
+      // Only a null name leaves the title alone; an empty string is applied as the new title.
+      if(groupName!=null)
+      {
+        group.SetTitle(groupName);
+      }
+
+      // extended property name and values
+      int nameCount=context.Ha("extendedpropertyname");
+      int valueCount=context.Ha("extendedpropertyvalue");
+      int typeCount=context.Ha("extendedpropertytype");
+      if(nameCount!=valueCount)
+        throw ErrorFactory2.j("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+
+      // As in create, names and values must pair by index, and a missing type defaults to
+      // KeyValuePair.
+      for(index=0;index<nameCount;++index)
+      {
+        propertyName=context.aS("extendedpropertyname",index);
+        propertyValue=context.aS("extendedpropertyvalue",index);
+        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
+        // Removing before adding replaces a property of the same name instead of adding a second
+        // copy.
+        group.RemoveItem(propertyName);
+        group.AddItem(propertyName,propertyValue,propertyType);
+      }//for
+      // end extended property names and values
+      
+      response=SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction,group.ToXml(),authToken,group.GetEditLink(),headers,"3.0");
+      // The reader from the fetch is cleared and reloaded with the update response, so the outputs
+      // show the saved group.
+      Reader.qb();
+      Reader.oc(true);
+      Reader.ow("CacheContent=true");
+      Reader.oT(response);
+
+      // success
+      context.ar("success","true");
+
+      // process the stream
+      ParseFeed(context,ContactsFeedClient.KindGroup,false);
+    }
+
+    public   string DescribeOperation()
+    {
+        DescriptionBuilder builder=new DescriptionBuilder();
+      builder.bH("<mirorel:info desc='Updates a Google contact group.'>");
+
+      builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
+
+      builder.bH(GoogleServiceBase.AuthTokenInputXml);
+      builder.bH(GoogleServiceBase.EmailInputXml);
+      builder.bH(GoogleServiceBase.PasswordInputXml);
+      
+      builder.bH("<input name=editlink                     desc='The editlink of the contact you want to update.' req=true />");
+      builder.bH("<input name=group                        desc='The name of the contact group.' />");
+      builder.bH("<input name=etag                         desc='Sets this tag to avoid overwriting other ones"+
+              "\' modifications of the contact. Use the ContactGet operation to get the ETag of the contact.' />");
+
+      builder.bH("<input name=extendedpropertytype"+
+              "#        desc='The type of the extended property to associate with the group.'  values='KEYVALUEPAIR, XMLBLOB'  def='KEYVALUEPAIR' />");
+      builder.bH("<input name=extendedpropertyname"+
+              "#        desc='The name of the extended property to associate with the group. "+
+              "Each group may have at most ten (10) extended properties associated.' />");
+      builder.bH("<input name=extendedpropertyvalue#       desc='The value of the extended property to associate with the group. "+
+              "Each group may have at most ten (10) extended properties associated.' />");
+
+      builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);
+      
+      builder.bH("<output name=success                     desc='True if the contact is updated successfully.' />");
+      builder.bH("<output name=etag                        desc='Note, the quotation marks are part of the etag.' />");
+      builder.bH("<output name=id                          desc='The id of the contact group.' />");
+      builder.bH("<output name=updated                     desc='The last update time.' />");
+      builder.bH("<output name=group                       desc='The title of the contact group.' />");
+      builder.bH("<output name=systemgroup                 desc='Determines if this group is a system group.' />");
+      builder.bH("<output name=selflink                    desc='The self link of the contact group.' />");
+      builder.bH("<output name=editlink                    desc='The edit link of the contact group.' />");
+      builder.bH("</mirorel:info>");
+      string description=builder.ToString();
+      return description;
+    }
+  }
+}

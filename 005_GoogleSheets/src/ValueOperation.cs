@@ -1,0 +1,31 @@
+namespace GoogleSheets {
+	/// <summary>
+	/// Single-value request; unlike the row readers it uses F and no row callback.
+	/// </summary>
+	internal abstract class ValueOperation :SheetsConnection,IApiMethod{
+		public abstract void BuildRequest();
+		public virtual void Process(IRequestContext context) {
+			Configure2(context);
+			Send();
+		}
+		public virtual void Configure2(IRequestContext context) {
+			Configure(context);
+			N="/";
+			J="get";
+		}
+		public virtual void Send() {
+			BuildRequest();
+			s.bJ(dbh);
+			s.F(N);
+			s.L(J);
+			this.F(((OperationContext)this).L,dbf,s);
+		}
+		/// <summary>
+		/// Empty tag here where the other operations return null.
+		/// </summary>
+		public string GetTag() {
+			string tag="";
+			return tag;
+		}
+	}
+}

@@ -1,0 +1,330 @@
+using System;
+using System.Collections.Generic;
+using System.Runtime.Serialization;
+
+namespace SshTransport
+{
+	internal sealed class MySqlMessenger : IDataSink
+	{
+		private int status;
+
+		private PacketReceiver receiver;
+
+		private ResponsePackets currentResponse;
+
+		private SqlLogger tracer;
+
+		private string pattern;
+
+		private SocketFacade socket;
+
+		private bool tunnelEnabled;
+
+		public MySqlMessenger(string host, int port)
+		{
+			this.socket = new SocketFacade(host, port);
+			this.socket.GetStringOption("ReduceMemoryAllocation=true");
+			this.socket.SetDataSink(this);
+			this.receiver = new PacketReceiver();
+			this.currentResponse = null;
+			this.pattern = "*";
+			this.socket.GetStringOption("SSLEnabledProtocols=192");
+		}
+
+		public PacketReceiver GetReceiver()
+		{
+			return this.receiver;
+		}
+
+		public void ReturnReceiveBuffer(byte[] packet)
+		{
+			this.receiver.ReturnBuffer(packet);
+		}
+
+		public void SetKeepAlive(bool value)
+		{
+			this.tunnelEnabled = value;
+			this.socket.SwitchToSsh(value);
+			this.socket.SetDataSink(this);
+		}
+
+		public void SetConnectionHandler(IConnectionListener listener)
+		{
+			this.socket.SetListener(listener);
+		}
+
+		public void SetClientOption(string value)
+		{
+			this.socket.SetAuthValue(value);
+		}
+
+		public void SetIntegerOption(int value)
+		{
+			this.socket.SetIntOption(value);
+		}
+
+		public void SetNamedOption(string value)
+		{
+			this.socket.SetStringOption(value);
+		}
+
+		public void SetTextOption(string value)
+		{
+			this.socket.SetHostName(value);
+		}
+
+		public void SetSessionOption(string value)
+		{
+			this.socket.SetUserName(value);
+		}
+
+		public void ConnectTo(int port, string host, string user, string credential)
+		{
+			this.socket.ConfigureSshForward(port, host, user, credential);
+		}
+
+		public void SetLocale(string value)
+		{
+			this.socket.LoadCertificate(value);
+		}
+
+		public void SetTracer(SqlLogger logger)
+		{
+			this.socket.SetLogger(logger);
+		}
+
+		public void HandleDataIn(byte[] data, bool complete, int offset, int count)
+		{
+			bool flag = this.tracer != null;
+			if (flag)
+			{
+				this.tracer.Log(2, "MySqlMessenger", "DataIn");
+				this.tracer.Log(3, "MySqlMessenger", "Length: " + ((data != null) ? data.Length : 0));
+			}
+			try
+			{
+				flag = (this.tracer != null);
+				if (flag)
+				{
+					this.tracer.LogHexDump(100, "MySqlMessenger.FireDataIn", data, 0, -1);
+				}
+				this.receiver.ProcessIncoming(data, offset, count);
+			}
+			catch (SerializationException ex)
+			{
+				this.status = 3;
+				flag = (this.tracer != null);
+				if (flag)
+				{
+					this.tracer.Log(0, "Error: MySqlMessenger.FireDataIn", MySqlError.GetExceptionMessage(ex));
+				}
+			}
+		}
+
+		public ResponsePackets ReadResponse()
+		{
+			// The deadline is the current time plus GetCount multiplied by 1000; the timeout fires
+			// only when GetCount is positive, so zero waits without limit.
+			long num = ArrayUtil.U() + 1000 * this.socket.GetCount();
+			bool flag;
+			while (!this.receiver.HasPendingPackets())
+			{
+				long num2 = ArrayUtil.U();
+				if (num2 > num && this.socket.GetCount() > 0)
+				{
+					// The socket is flushed before the timeout is thrown so no stale reply is read
+					// by the next request.
+					if (this.socket.IsConnected())
+					{
+						this.socket.Flush();
+					}
+					throw LocalizedMessages.CreateException("Receiving", "The operation timed out.", new object[0]);
+				}
+				if (!this.socket.IsConnected())
+				{
+					throw LocalizedMessages.CreateException("Receiving", "The connection has been closed.", new object[0]);
+				}
+				// Each pass waits on the receiver lock up to its timeout, then checks the deadline
+				// and connection again.
+				this.receiver.WaitForResume();
+			}
+			// A new response object is made per read, so earlier ResponsePackets keep their own
+			// lists.
+			this.currentResponse = new ResponsePackets(this);
+			this.receiver.DrainPackets(this.currentResponse);
+			if ((flag = (this.tracer != null && this.tracer.GetLevel() >= 3)))
+			{
+				IEnumerator<byte[]> enumerator = this.currentResponse.GetPackets().GetEnumerator();
+				while (enumerator.MoveNext())
+				{
+					byte[] current = enumerator.Current;
+					this.tracer.LogHexDump(3, "MySqlMessenger", current, 0, -1);
+				}
+			}
+			return this.currentResponse;
+		}
+
+		public ResponsePackets SendRequest(byte[] data, bool waitForReply)
+		{
+			// The receiver is cleared before sending so leftover partial bytes are not joined to
+			// the new reply.
+			this.receiver.Reset();
+			bool flag = this.tracer != null;
+			if (flag)
+			{
+				this.tracer.Log(3, "MySqlMessenger", "Send Begin.");
+				this.tracer.Log(3, "MySqlMessenger", "Send Data Length: " + data.Length);
+				this.tracer.LogHexDump(3, "MySqlMessenger", data, 0, -1);
+			}
+			flag = (this.tracer != null);
+			if (flag)
+			{
+				this.tracer.Log(3, "MySqlMessenger", "Send Timeout: " + this.GetSendTimeout());
+			}
+			this.WriteBytes(data);
+			flag = (this.tracer != null);
+			if (flag)
+			{
+				this.tracer.Log(3, "MySqlMessenger", "Sent Length: " + this.GetSentLength());
+			}
+			ResponsePackets result;
+			if (flag = waitForReply)
+			{
+				flag = (this.tracer != null);
+				if (flag)
+				{
+					this.tracer.Log(3, "MySqlMessenger", "Sent Wait Single Reply.");
+				}
+				result = this.ReadResponse();
+			}
+			else
+			{
+				flag = (this.tracer != null);
+				if (flag)
+				{
+					this.tracer.Log(3, "MySqlMessenger", "Send End.");
+				}
+				result = null;
+			}
+			return result;
+		}
+
+		public ResponsePackets GetCurrentResponse()
+		{
+			return this.currentResponse;
+		}
+
+		public string GetConnectionProperty(string name)
+		{
+			return this.socket.GetStringOption(name);
+		}
+
+		public void SetNamedSetting(string value)
+		{
+			this.socket.SetLogPrefix(value);
+		}
+
+		public void SetSettingText(string value)
+		{
+			this.socket.SetTarget(value);
+		}
+
+		public void SetIntSetting(int value)
+		{
+			this.socket.SetPort(value);
+		}
+
+		public void SetTimeoutOption(int value)
+		{
+			this.socket.SetTimeoutMs(value);
+			this.receiver.SetTimeout(value);
+		}
+
+		public void SetServerVersion(string value)
+		{
+			this.socket.SetConfigValue(value);
+		}
+
+		public void SetSslMode(string value)
+		{
+			this.socket.SetStringSetting(value);
+		}
+
+		public void SetBufferSize(int value)
+		{
+			this.socket.SetIntSetting(value);
+		}
+
+		public void SetCharset(string value)
+		{
+			this.socket.SetKeyValue(value);
+		}
+
+		public void SetSqlMode(string value)
+		{
+			this.socket.SetCommand(value);
+		}
+
+		public void SetMaxPacket(int value)
+		{
+			this.socket.SetIntValue(value);
+		}
+
+		public void Authenticate(int port, string host, string user, string credential)
+		{
+			this.socket.ConfigureForward(port, host, user, credential);
+		}
+
+		public void SetAutoCommit(bool value)
+		{
+			bool flag = value;
+			if (flag)
+			{
+				this.socket.SetEnabledFlag(value);
+				flag = this.tunnelEnabled;
+				if (flag)
+				{
+					this.socket.Reset();
+				}
+			}
+			else
+			{
+				flag = this.tunnelEnabled;
+				if (flag)
+				{
+					this.socket.Flush();
+				}
+				this.socket.SetEnabledFlag(value);
+			}
+		}
+
+		public void CloseConnection()
+		{
+			this.socket.Close();
+		}
+
+		public int GetSendTimeout()
+		{
+			return this.socket.GetCount();
+		}
+
+		public void WriteBytes(byte[] data)
+		{
+			this.socket.Send(data);
+		}
+
+		public int GetSentLength()
+		{
+			return this.socket.GetStatus();
+		}
+
+		/// <summary>
+		/// Bytes passed here are treated as received data and always report success.
+		/// </summary>
+		public bool TrySendData(byte[] data, int offset, int count)
+		{
+			this.HandleDataIn(data, true, offset, count);
+			return true;
+		}
+	}
+}

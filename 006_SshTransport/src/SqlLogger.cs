@@ -1,0 +1,164 @@
+using System;
+
+namespace SshTransport
+{
+	using ILogger = EvdeFen.Sql.ILogger;
+
+    /// <summary>
+    /// This class is the default MySQL logger.
+    /// </summary>
+	internal sealed class SqlLogger : ILogger
+	{
+        private int logLevel = 0;
+		private string logTarget = null;
+		internal LogSink2 sink;
+		private SqlTextBuilder targetText = new SqlTextBuilder();
+
+		public SqlLogger()
+			: base()
+		{
+			Reset();
+		}
+
+		public void Reset()
+		{
+			logLevel = 0;
+			targetText.S();
+		}
+
+		public bool IsLoggingEnabled()
+		{
+			return logLevel > 0 && targetText.G() > 0;
+		}
+
+		public int GetLevel()
+		{
+			return logLevel;
+		}
+
+		public void SetLevel(int level)
+		{
+			logLevel = level;
+		}
+
+		public void SetLogTarget(string target)
+		{
+			logTarget = target;
+		}
+
+		public int AppendText(string text)
+		{
+			return targetText.eY(text);
+		}
+
+		public void LogHexDump(int level, string name, byte[] data, int offset, int length)
+		{
+			if (logLevel >= level && targetText.G() > 0)
+			{
+				TextBuffer text = new TextBuffer();
+				text.Ld("\r\n");
+				int i = 1;
+				int j = offset;
+				while (j < length)
+				{
+					byte value = data[j];
+					byte msb = (byte)((value >> 4) & 0xF);
+					byte lsb = (byte)((value >> 0) & 0xF);
+					text.Ld(HexDigits[msb]);
+					text.Ld(HexDigits[lsb]);
+					text.Ld(" ");
+
+					if (i % 16 == 0)
+					{
+						text.Ld("\r\n");
+					}
+
+					j++;
+					i++;
+				}
+				Log(level, name, text.ToString());
+			}
+		}
+
+		public void Log(int level, string name, string message)
+		{
+			if (logLevel >= level && targetText.G() > 0)
+			{
+				LogMessage(level, name, message, "");
+			}
+		}
+
+		public void Log(int level, string name, byte[] data)
+		{
+			Log(level, name, data, 0, (data != null) ? data.Length : 0);
+		}
+
+		public void Log(int level, string name, byte[] data, int offset, int length)
+		{
+			if (data != null)
+			{
+				LogHexDump(level, name, data, offset, length);
+			}
+		}
+
+		public void Log(int level, string name, string messageTemplate, string[] e)
+		{
+			string text = SecurityHelpers.iK(messageTemplate, e);
+			Log(level, name, text);
+		}
+
+		public void LogException(int level, string name, Exception t)
+		{
+			if (level > logLevel)
+			{
+			}
+			else
+			{
+				string typeName = t.GetType().FullName;
+				Log(level, name, CryptoWrapException.T(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.Ri(t));
+			}
+		}
+
+		public void LogWithValue(int level, string name, string format, int fcol)
+		{
+			if (logLevel >= level && targetText.G() > 0)
+			{
+				SqlTextBuilder text = new SqlTextBuilder();
+				text.eQ(fcol);
+				LogMessage(level, name, format, text.V());
+			}
+		}
+
+		public void LogMessage(int level, string name, string format, string message)
+		{
+			if (logLevel >= level && targetText.G() > 0)
+			{
+				SqlTextBuilder text = new SqlTextBuilder();
+				text.ed(name);
+				text.ed(" ");
+				text.ed(format);
+				text.ed(message);
+				WriteEntry(level, text.V());
+			}
+		}
+
+		private void WriteEntry(int level, string body)
+		{
+			lock (SyncRoot)
+			{
+				if (sink == null)
+				{
+					sink = LogSink2.P(targetText.V(), logLevel, logTarget);
+				}
+
+				if (sink != null)
+				{
+					sink.G(level, body);
+				}
+			}
+		}
+
+		private static char[] HexDigits = { '0', '1', '2', '3', '4', '5', '6', '7', '8', '9', 'A', 'B', 'C', 'D', 'E', 'F' };
+        private static Object SyncRoot = new Object();
+    }
+}

@@ -1,0 +1,1379 @@
+namespace SshTransport {
+	using System;
+	using System.Collections.Generic;
+	using System.Collections;
+	using System.Text.RegularExpressions;
+	using System.Linq;
+
+	internal sealed class SshClientSession:SshTransportBase {
+		private HostKey knownHostKey = (HostKey)null;
+		private bool acceptAnyServerCert = false;
+		private string acceptedFingerprints = "";
+		private string caKey = "";
+		private string signedCert = "";
+		private string userName = "";
+		private string password = "";
+		private HostKey serverHostKey = null;
+		private string passwordPrompt = "";
+		private int authStage=2;
+		private bool useNone = true;
+		private bool doNotRepeatAuthMethods = true;
+		private string kerberosRealm = null;
+		private bool kerberosDelegation = true;
+		private bool allowRejectedSignature = false;
+		private int gssapiMechanism = 0;
+		private int autoReconnect = 0;
+		private int maxRetryCount = 0;
+		private int retryInterval = 5;
+		private string fingerprintHashAlgorithm = "";
+		private long nextRetryTime;
+		private int retryCount = 0;
+		private bool reconnectEnabled = false;
+		private bool reconnecting = false;
+		private string pubKeyAuthSigAlgorithms =
+				"ssh-rsa,"+
+				"ssh-dss,"+
+				"ecdsa-sha2-nistp256,"+
+				"ecdsa-sha2-nistp384,"+
+				"ecdsa-sha2-nistp521,"+
+				"ssh-ed25519";
+		private ISshAuthListener authListener=null;
+		private ISshEventSink eventSink=null;
+		public SshClientSession(object owner, object context):base(owner, null, context) {
+			if(owner is ISshEventSink) {
+				eventSink=(ISshEventSink)owner;
+			}
+			if(owner is ISshAuthListener) {
+				this.authListener=(ISshAuthListener)owner;
+			}
+			InitializeDefaults();
+		}
+		private void InitializeDefaults() {
+			knownHostKey=(HostKey)(null);
+			acceptAnyServerCert=false;
+			acceptedFingerprints="";
+			caKey="";
+			signedCert="";
+			userName="";
+			password="";
+			serverHostKey=null;
+			passwordPrompt="";
+			authStage=2;
+			useNone=true;
+			doNotRepeatAuthMethods=true;
+			kerberosRealm=(null);
+			kerberosDelegation=true;
+			allowRejectedSignature=false;
+			gssapiMechanism=0;
+			autoReconnect=0;
+			maxRetryCount=0;
+			retryInterval=5;
+			nextRetryTime=0;
+			retryCount=0;
+			reconnectEnabled=false;
+			reconnecting=false;
+			this.pubKeyAuthSigAlgorithms=
+				"ssh-rsa,"+
+				"ssh-dss,"+
+				"ecdsa-sha2-nistp256,"+
+				"ecdsa-sha2-nistp384,"+
+				"ecdsa-sha2-nistp521,"+
+				"ssh-ed25519";
+			SetSshVersion("SSH-2.0-IP*Works! SSH Client 2016");
+			DhPreferredGroupSize=1024;
+		}
+		public override void SetEventTargets( object target) {
+			if(target is ISshEventSink) {
+				eventSink=(ISshEventSink)target;
+			}
+			if(target is ISshAuthListener) {
+				this.authListener=(ISshAuthListener)target;
+			}
+			base.SetEventTargets(target);
+		}
+		public override void ClearEventTargets() {
+			eventSink=(null);
+			this.authListener=(null);
+			base.ClearEventTargets();
+		}
+		public int GetAutoReconnect() {
+			int result=autoReconnect;
+			return result;
+		}
+		public int GetMaxRetryCount() {
+			int result=maxRetryCount;
+			return result;
+		}
+		public int GetRetryInterval() {
+			int result=retryInterval;
+			return result;
+		}
+		public bool IsAcceptAnyServerCert() {
+			bool result=acceptAnyServerCert;
+			return result;
+		}
+		public string GetKeepAliveCountMax() {
+			string result=userName;
+			return result;
+		}
+		public string GetHostKeyAlgorithms() {
+			string result=password;
+			return result;
+		}
+		public int GetAuthStage() {
+			int result=authStage;
+			return result;
+		}
+		public int GetGssapiMechanism() {
+			int result=gssapiMechanism;
+			return result;
+		}
+		public string GetKeepAliveInterval() {
+			string result=caKey;
+			return result;
+		}
+		public void SetAcceptAnyServerCert(bool value) {
+			acceptAnyServerCert=value;
+		}
+		public void SetUserName(string value) {
+			userName=value;
+		}
+		public void SetPassword(string value) {
+			password=value;
+		}
+		public void SetAuthStage(int value) {
+			authStage=value;
+		}
+		public void SetGssapiMechanism(int value) {
+			gssapiMechanism=value;
+		}
+		public void SetCaKey(string key) {
+			caKey=key;
+			string[] algorithms=base.GetHostKeyAlgorithmArray();
+			PacketQueue list=new PacketQueue();
+			if(!ByteUtil.Gy(key)) {
+				list.Add("ssh-rsa-cert-v01@openssh.com");
+			}
+			for(int i=0;i<algorithms.Length;i++) {
+				string algorithm=algorithms[i];
+				if(!ByteUtil.JS(algorithm,"ssh-rsa-cert-v01@openssh.com")) {
+					list.Add(algorithms[i]);
+				}
+			}
+			algorithms=new string[list.U()];
+			for(int i=0;i<list.U();i++) {
+				algorithms[i]=(string)list.y(i);
+			}
+			SetHostKeyList(algorithms);
+		}
+		public void SetFingerprintHashAlgorithm(string value) {
+			fingerprintHashAlgorithm=value;
+		}
+		public string GetCompressionAlgorithms() {
+			string result;
+			if(ByteUtil.Gy(fingerprintHashAlgorithm)) {
+				result=SshConstants.X?"SHA256":"MD5";
+			}
+			else {
+				result=fingerprintHashAlgorithm;
+			}
+			return result;
+		}
+		public override void ResetSession() {
+			base.ResetSession();
+			InitializeDefaults();
+		}
+		protected internal void GetKexAlgorithms() { }
+		protected internal void OnReconnectAttempt(int code, string message, int attempt, int remaining) { }
+		protected internal void GetHostKeyAlgorithmArray() {
+			if(to()) {
+				return;
+			}
+			bool[] cancelHolder=new bool[1];
+			bool[] cancel=cancelHolder;
+			int remaining=this.GetMaxRetryCount()<=0?
+				-1:this.GetMaxRetryCount()-this.retryCount-1;
+			this.OnSessionEvent(GetConnectionString(),base.GetRemotePort(),this.retryCount+1,
+				remaining,this.GetMaxRetryCount(),GetRetryInterval(),0,0,cancel);
+			if(cancel[0]) {
+				reconnectEnabled=false;
+				return;
+			}
+			lock(dnx) {
+				try {
+					SetConnected(true);
+					if(to()) {
+						this.retryCount=0;
+						GetKexAlgorithms();
+					}
+				}
+				catch(Exception ex) {
+					if(!to()) {
+						OnErrorMessage(SshException.b(ex),SshException.j(ex));
+						OnReconnectAttempt(SshException.b(ex),SshException.j(ex),
+							this.retryCount+1,remaining);
+					}
+					throw new SshException(ex);
+				}
+			}
+		}
+		protected internal void GetRemotePort() {
+			if(reconnecting) {
+				return;
+			}
+			if(this.GetMaxRetryCount()<=0||this.retryCount<this.GetMaxRetryCount()) {
+				if(BufferCopy.r()<nextRetryTime) {
+					return;
+				}
+				try {
+					reconnecting=true;
+					this.GetHostKeyAlgorithmArray();
+					this.retryCount=0;
+				}
+				catch(Exception ex) {
+					this.retryCount++;
+					if(ex is SshException) {
+						if(((SshException)ex).G()==301) {
+							reconnectEnabled=false;
+							this.retryCount=0;
+						}
+					}
+				}
+				finally {
+					if(reconnectEnabled&&this.GetMaxRetryCount()>0&&
+							this.retryCount>=this.GetMaxRetryCount()) {
+						reconnectEnabled=false;
+						if(!to()) {
+							OnErrorMessage(1037,
+								"Reconnection attempts stopped. "+
+								"MaxRetryCount reached.");
+						}
+					}
+					nextRetryTime=BufferCopy.r()+retryInterval*1000;
+					reconnecting=false;
+				}
+			}
+		}
+		internal override void OnIdleTimeout(int elapsed) {
+			Exception error=(null);
+			try {
+				base.OnIdleTimeout(elapsed);
+			}
+			catch(Exception ex) {
+				error=ex;
+			}
+			if(!reconnecting&&reconnectEnabled&&this.GetAutoReconnect()>0) {
+				if(error!=(null)) {
+					OnErrorMessage(SshException.b(error),SshException.j(error));
+					tm();
+				}
+				lock(dnx) {
+					this.GetRemotePort();
+				}
+				return;
+			}
+			if(error!=(null)) {
+				throw new SshException(error);
+			}
+		}
+		protected internal override string ReadOption(IConnectionOptions option) {
+			if(option.H("UseNone")) {
+				if(option.H()) {
+					return string.Concat((object)useNone);
+				}
+				useNone=option.P();
+			}
+			else if(option.H("AcceptAnyServerCert")||
+				option.H("SSHAcceptAnyServerHostKey")) {
+				if(option.H()) {
+					return string.Concat((object)IsAcceptAnyServerCert());
+				}
+				SetAcceptAnyServerCert(option.P());
+			}
+			else if(option.H("SSHAcceptServerHostKeyFingerPrint")) {
+				if(option.H()) {
+					return acceptedFingerprints;
+				}
+				acceptedFingerprints=option.K();
+			}
+			else if(option.H("SSHAcceptServerCAKey")) {
+				if(option.H()) {
+					return GetKeepAliveInterval();
+				}
+				this.SetCaKey(option.K());
+			}
+			else if(option.H("DoNotRepeatAuthMethods")) {
+				if(option.H()) {
+					return string.Concat((object)doNotRepeatAuthMethods);
+				}
+				doNotRepeatAuthMethods=option.P();
+			}
+			else if(option.H("ClientSSHVersion")||
+				option.H("ClientSSHVersionString")) {
+				if(option.H()) {
+					return this.GetSshVersion();
+				}
+				SetSshVersion(option.K());
+			}
+			else if(option.H("KerberosRealm")) {
+				if(option.H()) {
+					return kerberosRealm;
+				}
+				kerberosRealm=option.l();
+			}
+			else if(option.H("KerberosDelegation")) {
+				if(option.H()) {
+					return string.Concat((object)kerberosDelegation);
+				}
+				kerberosDelegation=option.P();
+			}
+			else if(option.H("GSSAPIMechanisms")) {
+				if(option.H()) {
+					return string.Concat((object)GetGssapiMechanism());
+				}
+				this.SetGssapiMechanism(option.G());
+			}
+			else if(option.H("KerberosCacheCredentials")) {
+				if(option.H()) {
+					return string.Concat(
+						(object)KerberosAuthenticator.GetCredentialCaching());
+				}
+				KerberosAuthenticator.SetCredentialCaching(option.P());
+			}
+			else if(option.H("KerberosCacheExpiration")) {
+				if(option.H()) {
+					return string.Concat(
+						(object)KerberosAuthenticator.GetCredentialExpiration());
+				}
+				KerberosAuthenticator.SetCredentialExpiration(option.G());
+			}
+			else if(option.H("KerberosReleaseCachedCredentials")) {
+				KerberosAuthenticator.ClearCachedCredentials();
+			}
+			else if(option.H("PreferredDHGroupBits")) {
+				if(option.H()) {
+					return string.Concat((object)DhPreferredGroupSize);
+				}
+				DhPreferredGroupSize=AlgorithmNames.NormalizeDhKeySize(option.G());
+			}
+			else if(option.H("AllowRejectedSignature")) {
+				if(option.H()) {
+					return string.Concat((object)allowRejectedSignature);
+				}
+				allowRejectedSignature=option.P();
+			}
+			else if(option.H("UpdateTerminalSize")&&!option.H()) {
+				string[] parts=ByteUtil.JO(option.K(),",");
+				if(parts.Length==4) {
+					SendWindowChange(GetChannelById(parts[0]),(int)ByteUtil.z(parts[1]),
+						(int)ByteUtil.z(parts[2]),c(parts[3],"true")==0);
+				}
+			}
+			else if(option.H("SignedSSHCert")) {
+				if(option.H()) {
+					return signedCert??"";
+				}
+				signedCert=option.K();
+			}
+			else if(option.H("SSHPubKeyAuthSigAlgorithms")) {
+				if(option.H()) {
+					return this.pubKeyAuthSigAlgorithms??"";
+				}
+				this.pubKeyAuthSigAlgorithms=option.l();
+			}
+			else if(option.H("PasswordPrompt")) {
+				if(option.H()) {
+					return passwordPrompt;
+				}
+				passwordPrompt=option.K();
+			}
+			else if(option.H("AutoReconnect")) {
+				if(option.H()) {
+					return string.Concat(
+						(object)autoReconnect);
+				}
+				autoReconnect=option.G();
+			}
+			else if(option.H("MaxRetryCount")) {
+				if(option.H()) {
+					return string.Concat(
+						(object)maxRetryCount);
+				}
+				maxRetryCount=option.G();
+			}
+			else if(option.H("RetryInterval")) {
+				if(option.H()) {
+					return string.Concat(
+						(object)retryInterval);
+				}
+				retryInterval=option.G();
+			}
+			else if(option.H("SSHFingerprintHashAlgorithm")) {
+				if(option.H()) {
+					return GetCompressionAlgorithms();
+				}
+				this.SetFingerprintHashAlgorithm(option.K());
+			}
+			else
+				return base.ReadOption(option);
+			return "";
+		}
+		public void SetConnected(bool connect) {
+			string message;
+			lock(dnx) {
+				if(connect) {
+					if(to()) {
+						message=
+							"Already connected. If you want to reconnect, "+
+							"close the current connection first.";
+						throw new SshException(104,message);
+					}
+					try {
+						ResetConnectionState();
+						reconnectEnabled=true;
+					}
+					catch(Exception ex) {
+						OE(false);
+						if(ex is SshException) {
+							throw new SshException(ex);
+						}
+						message="SSH connection failed: "+SshException.j(ex);
+						throw new SshException(ex,1036,message);
+					}
+				}
+				else {
+					if(to()) {
+						reconnectEnabled=false;
+						Channels.Clear();
+						OE(false);
+					}
+				}
+			}
+		}
+		protected internal override void ResetConnectionState() {
+			tm();
+			serverHostKey=(null);
+			OY(SshConstants.dnr);
+			((SshConnectionBase)this).c(true);
+			((SshConnectionBase)this).n(true,true);
+			base.ResetConnectionState();
+			AuthenticateUser("ssh-connection");
+			E();
+		}
+		public void GetEncryptionAlgorithms() {
+			SetConnected(false);
+		}
+		public string ExecuteAndGetOutput(string remoteHost,int remotePort,string originAddress,int originPort) {
+			SshChannel2 channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
+			string channelId=string.Concat((object)channel.GetLocalId());
+			return channelId;
+		}
+		protected internal override void OnInitialize() {
+			OD(22);
+		}
+		protected internal override string NegotiateAlgorithm(string[] local,string[] remote) {
+			string result=SshTransportBase.FindCommonAlgorithm(local,remote);
+			return result;
+		}
+		public override void SendDhInit(BigNumber value) {
+			DhE=value;
+		}
+		public override void ProcessDhReply(BigNumber value) {
+			DhF=value;
+		}
+		public override void PrepareKeyExchange() {
+			if(AlgorithmNames.IsEcdhKeyExchangeName(KeyExchangeAlgorithm)) {
+				byte[] secret=null;
+				EcdsaKey peerKey=new EcdsaKey();
+				int coordinateLength=(DhF.P().Length-1)/2;
+				byte[] pointX=new byte[coordinateLength];
+				byte[] pointY=new byte[coordinateLength];
+				CurveHelper.O(DhF.P(),ref pointX,ref pointY);
+				peerKey.B=pointX;
+				peerKey.J=pointY;
+				peerKey.U=base.EcdsaKey.U;
+				try {
+					secret=CurveHelper.q(base.EcdsaKey.u,peerKey,false);
+				}
+				catch(Exception) { }
+				DhSharedSecret=new BigNumber(1,secret);
+			}
+			else {
+				DhSharedSecret=DhF.w(DhPrivateExponent,DhPrime);
+			}
+		}
+		public override void SendVersion(string version) {
+			LocalIdentification=version;
+		}
+		public override void ReceiveVersion(string version) {
+			RemoteIdentification=version;
+		}
+		public override string GetPeerName() {
+			string result=RemoteIdentification;
+			return result;
+		}
+		public override void SendRaw(byte[] data) {
+			ClientKexInit=data;
+		}
+		public override void StoreRemoteKexInit(byte[] data) {
+			ServerKexInit=data;
+		}
+		protected internal override void ReadRemoteAlgorithms(SshPacket packet) {
+			base.ReadRemoteAlgorithms(packet);
+			if(AlgorithmNames.IsGroupExchangeName(KeyExchangeAlgorithm)) {
+				SendDhGroupInit();
+			}
+			else if(AlgorithmNames.IsEcdhKeyExchangeName(KeyExchangeAlgorithm)) {
+				SendEcdhInit();
+			}
+			else {
+				InitializeDhGroup();
+				Log("Sending Diffie-Hellman key exchange initialization "+
+					"request.");
+				packet=SshTransportBase.CreatePacket(30);
+				packet.YE(GetDhE().P());
+				SendPacketEx(packet,true);
+			}
+		}
+		protected internal void SendDhGroupInit() {
+			Log(
+				"Sending Diffie-Hellman Group key exchange "+
+				"initialization request.");
+			SshPacket packet=SshTransportBase.CreatePacket(34);
+			packet.JK(1024);
+			packet.JK(DhPreferredGroupSize);
+			packet.JK(8192);
+			SendPacketEx(packet,true);
+		}
+		protected internal void SendEcdhInit() {
+			Log("Sending ECDH key exchange initialization request.");
+			try {
+				SshPacket packet=SshTransportBase.CreatePacket(30);
+				CurveHelper curve=(CurveHelper)CryptoUtil.z("ecdh");
+				if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp256")) {
+					curve.H(0);
+					ExchangeHashAlgorithm=CryptoUtil.V("SHA256");
+				}
+				else if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp384")) {
+					curve.H(1);
+					ExchangeHashAlgorithm=CryptoUtil.V("SHA384");
+				}
+				else if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp521")) {
+					curve.H(2);
+					ExchangeHashAlgorithm=CryptoUtil.V("SHA512");
+				}
+				base.EcdsaKey=curve.xM(true);
+				DhE=new BigNumber(base.EcdsaKey.K(false));
+				packet.YE(DhE.P());
+				SendPacketEx(packet,true);
+			}
+			catch(System.Security.Cryptography.CryptographicException ex) {
+				throw new SshException(1038,SshException.j(ex));
+			}
+		}
+		protected internal void HandleDhGroupReply(SshPacket packet) {
+			DhPrime=new BigNumber(1,packet.xr());
+			DhGenerator=new BigNumber(1,packet.xr());
+			int primeBits=DhPrime.K();
+			try {
+				if(KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroupExchangeSha256)) {
+					ExchangeHashAlgorithm=CryptoUtil.V("SHA256");
+				}
+				else {
+					ExchangeHashAlgorithm=CryptoUtil.V("SHA1");
+				}
+			}
+			catch(System.Security.Cryptography.CryptographicException ex) {
+				string message="Cannot set diffie-hellman group: "+
+					SshException.j(ex);
+				throw new SshException(1034,message);
+			}
+			SetDhPrivateKey(new BigNumber(CryptoUtil.ME(primeBits/8)));
+			Log("Sending Diffie-Hellman group exchange init message. "+
+				"Server selected safe prime with order of "+
+				primeBits+" bits.");
+			packet=SshTransportBase.CreatePacket(32);
+			packet.YE(DhE.P());
+			SendPacketEx(packet,true);
+		}
+		protected internal void VerifyDhReply(SshPacket packet) {
+			Log("Verifying server's Diffie-Hellman key exchange response.");
+			byte[] hostKeyBlob=packet.xr();
+			SetServerHostKeyBlob(hostKeyBlob);
+			byte[] caKeyBlob=SshConstants.k;
+			bool certValid=false;
+			string certSubject="";
+			string certIssuer="";
+			HostKey hostKey=null;
+			if(ByteUtil.JS(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
+				System.Collections.Hashtable certInfo=ParseSignedHostKey(hostKeyBlob);
+				hostKey=new HostKey(10,(byte[])CollectionUtil.i(certInfo,"HostKey"),"","");
+				caKeyBlob=(byte[])CollectionUtil.i(certInfo,"CAKey");
+				certValid=ByteUtil.JS("true",(string)CollectionUtil.i(certInfo,"Result"));
+			}
+			else if(SshTransportBase.IsX509Algorithm(ServerHostKeyAlgorithm)) {
+				hostKey=new HostKey(hostKeyBlob);
+				certSubject=hostKey.z();
+				certIssuer=hostKey.rr();
+			}
+			else {
+				hostKey=new HostKey(10,hostKeyBlob,"","");
+			}
+			if(serverHostKey==(null)) {
+				serverHostKey=hostKey;
+				bool[] acceptedHolder=new bool[1];
+				acceptedHolder[0]=acceptAnyServerCert;
+				bool[] accepted=acceptedHolder;
+				if(knownHostKey!=(null)) {
+					nKg knownKey=knownHostKey.rD();
+					nKg receivedKey=serverHostKey.rD();
+					if(knownKey!=null&&receivedKey!=null) {
+						accepted[0]=knownKey.Equals(receivedKey);
+					}
+				}
+				string fingerprint=serverHostKey.f(GetCompressionAlgorithms());
+				if(acceptedFingerprints!=(null)&&acceptedFingerprints.Length>0) {
+					string[] fingerprints=ByteUtil.f(acceptedFingerprints,",",true,false);
+					for(int i=0;fingerprints!=null&&
+							i<fingerprints.Length;i++) {
+						accepted[0]|=ByteUtil.JS(fingerprint,fingerprints[i]);
+					}
+				}
+				if(!accepted[0]) {
+					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.Gy(caKey)) {
+						if(ByteUtil.q(caKeyBlob,ParsePublicKey(caKey,null))) {
+							accepted[0]=true;
+						}
+					}
+				}
+				NotifyHostKeyVerify(hostKeyBlob,fingerprint,ServerHostKeyAlgorithm,certSubject,certIssuer,"",accepted);
+				if(!accepted[0]) {
+					throw new SshException(
+						1030,"Server's host key has been rejected by user.");
+				}
+			}
+			else {
+				Log("Verifying that server's host key matches original.");
+				nKg currentKey=hostKey.rD();
+				nKg originalKey=serverHostKey.rD();
+				bool matches=false;
+				if(currentKey!=null&&originalKey!=null) {
+					matches=currentKey.Equals(originalKey);
+				}
+				if(!matches) {
+					throw new SshException(
+						1030,
+						"Server's host key was different during "+
+						"key renegotiation.");
+				}
+				Log("Verified server's host key matched original.");
+			}
+			ProcessDhReply(new BigNumber(1,packet.xr()));
+			byte[] signature=packet.xr();
+			ComputeExchangeHash();
+			string signatureAlgorithm=
+				ServerHostKeyAlgorithm.Equals("ssh-rsa-cert-v01@openssh.com")?
+				"ssh-rsa":ServerHostKeyAlgorithm;
+			if(!VerifySignature(serverHostKey,signatureAlgorithm,signature,GetExchangeHash())) {
+				throw new SshException(1031,"Cannot verify server host key.");
+			}
+			Log("Diffie-Hellman key exchange complete. "+
+				"Calculating key sets.");
+			DeriveKeys();
+			if(!SendLocalKeysAfterRemoteKeys) {
+				OnNewKeysSent();
+			}
+		}
+		protected internal override void OnNewKeysSent() {
+			Log("Sending new key packet to server. "+
+				"Setting client keys.");
+			SendPacketEx(SshTransportBase.CreatePacket(21),true);
+			InitOutgoingKeys(ClientEncryption,IvClientToServer,base.EncKeyClientToServer,ClientMac,MacKeyClientToServer,ClientCompression);
+		}
+		protected internal override void OnNewKeysReceived() {
+			Log("Received new key packet from server. "+
+				"Setting server keys.");
+			InitIncomingKeys(ServerEncryption,IvServerToClient,EncKeyServerToClient,ServerMac,MacKeyServerToClient,ServerCompression);
+		}
+		private string SelectSigningAlgorithm() {
+			string separator=",";
+			string list=separator;
+			if(this.pubKeyAuthSigAlgorithms!=(null)) {
+				list=this.pubKeyAuthSigAlgorithms+list;
+			}
+			string[] algorithms=ByteUtil.f(list,",",true,true);
+			for(int i=0;i<algorithms.Length;i++) {
+				string algorithm=algorithms[i].Trim();
+				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.JS(algorithm,"ssh-rsa"))&&this.GetHostKeyType()==1) {
+					return "ssh-rsa";
+				}
+				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.JS(algorithm,"ssh-dss"))&&this.GetHostKeyType()==2) {
+					return "ssh-dss";
+				}
+				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp256")||
+						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp384")||
+						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
+					byte[] keyBlob=GetHostKeyBlob();
+					SshPacket keyPacket=new SshPacket(keyBlob);
+					return keyPacket.xy();
+				}
+				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.JS(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
+					return "ssh-ed448";
+				}
+				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.JS(algorithm,"ssh-ed25519"))&&this.GetHostKeyType()==4) {
+					return "ssh-ed25519";
+				}
+				if(ByteUtil.JS(algorithm,"x509v3-sign-rsa")&&this.GetHostKeyType()==1&&
+						!GetCertificate().re()) {
+					return "x509v3-sign-rsa";
+				}
+				if(ByteUtil.JS(algorithm,"x509v3-sign-dss")&&this.GetHostKeyType()==2&&
+						!GetCertificate().re()) {
+					return "x509v3-sign-dss";
+				}
+			}
+			if(ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)) {
+				string message="Can not find a valid client signing algorithm.";
+				throw new SshException(1032,message);
+			}
+			else {
+				string message="The client signing algorithm is not available: "+
+					this.pubKeyAuthSigAlgorithms;
+				throw new SshException(1032,message);
+			}
+		}
+		protected internal void AuthenticateUser(string serviceName) {
+			this.RequestService("ssh-userauth");
+			Log(
+				"Authenticating user for service "+
+				"\""+serviceName+"\".");
+			SshPacket request=SshTransportBase.CreatePacket(50);
+			request.X(userName,"UTF-8");
+			request.X(serviceName,"US-ASCII");
+			if(useNone) {
+				request.X("none","US-ASCII");
+			}
+			else {
+				request.Yn("");
+				request.Jn(false);
+			}
+			Log("Requesting user's authentication mechanism list from "+
+				"SSH host.");
+			SshPacket reply=this.SendAndAwaitReply(request,new byte[]{52,51});
+			string methods="";
+			if(SshTransportBase.GetMessageType(reply)!=52) {
+				methods=reply.xy();
+			}
+			bool[] attempted=new bool[7];
+			attempted[0]=true;
+			string[] methodList;
+			string methodName="Anonymous";
+			string[] prompt;
+			byte[] publicKey=SshConstants.k;
+			string keyAlgorithm="";
+			string[] certAlgorithm;
+			SshPacket signedData;
+			KerberosAuthenticator kerberos;
+			string[] mechanisms;
+			int i;
+			SshDataBuffer oidBuffer;
+			bool isKerberos;
+			string realm;
+			bool hasPassword;
+			string servicePrincipal;
+			SshPacket micData;
+			byte[] serverToken,clientToken;
+			bool continueNeeded;
+			byte[] mic;
+			string[] newPassword;
+			string name,instruction;
+			int promptCount;
+			string[] response;
+			string promptText;
+			bool echo;
+			string message;
+			bool partialSuccess;
+			while(SshTransportBase.GetMessageType(reply)!=52) {
+				methodList=ByteUtil.JO(methods,",");
+				methodName="Anonymous";
+				request=SshTransportBase.CreatePacket(50);
+				request.X(userName,"UTF-8");
+				request.X(serviceName,"US-ASCII");
+				if(this.GetAuthStage()==6) {
+					Log(
+						"Attempting custom authentication.");
+					do {
+						prompt=new string[1];
+						prompt[0]=
+							this.BytesToString(reply.O());
+						NotifyAuthMethods(prompt);
+						request=new SshPacket();
+						request.JK(0);
+						request.JE(0);
+						request.r(this.StringToBytes(prompt[0]));
+						reply=this.SendAndAwaitReply(request,SshConstants.k);
+					} while(SshTransportBase.GetMessageType(reply)!=52&&
+							SshTransportBase.GetMessageType(reply)!=51);
+				}
+				else if(ByteUtil.Jr(methodList,"publickey")&&
+						this.GetHostKeyType()!=0&&!attempted[3]) {
+					methodName="Public key";
+					Log("Attempting public key authentication.");
+					publicKey=SshConstants.k;
+					keyAlgorithm="";
+					if(!ByteUtil.Gy(signedCert)) {
+						certAlgorithm=new string[1];
+						publicKey=ParsePublicKey(signedCert,certAlgorithm);
+						keyAlgorithm=certAlgorithm[0];
+						if(publicKey.Length==0) {
+							Log(
+								"Failed to parse 'SignedSSHCert': \""+
+								signedCert+"\".");
+						}
+					}
+					else {
+						keyAlgorithm=SelectSigningAlgorithm();
+						publicKey=base.GetHostKeyForAlgorithm(keyAlgorithm);
+					}
+					request.X("publickey","US-ASCII");
+					request.Jn(false);
+					request.Yn(keyAlgorithm);
+					request.YE(publicKey);
+					reply=this.SendAndAwaitReply(request,new byte[]{60,51,52});
+					if(SshTransportBase.GetMessageType(reply)==60) {
+						request=SshTransportBase.CreatePacket(50);
+						request.X(userName,"UTF-8");
+						request.X(serviceName,"US-ASCII");
+						request.X("publickey","US-ASCII");
+						request.Jn(true);
+						request.Yn(keyAlgorithm);
+						request.YE(publicKey);
+						signedData=new SshPacket();
+						signedData.YE(GetSessionId());
+						signedData.r(request.S(5));
+						SignData(request,signedData.O(),
+							keyAlgorithm);
+						reply=this.SendAndAwaitReply(request,new byte[]{52,51});
+						if(SshTransportBase.GetMessageType(reply)==51&&allowRejectedSignature) {
+							reply=SshTransportBase.CreatePacket(52);
+						}
+					}
+					if(doNotRepeatAuthMethods) {
+						attempted[3]=true;
+					}
+				}
+				else if(SshConstants.L&&ByteUtil.Jr(methodList,"gssapi-with-mic")&&
+						this.GetAuthStage()==5&&!attempted[5]) {
+					methodName="GSS-API with MIC";
+					Log(
+						"Attempting GSS-API with MIC authentication.");
+					request.X("gssapi-with-mic","US-ASCII");
+					kerberos=new KerberosAuthenticator();
+					try {
+						mechanisms=AlgorithmNames.GetGssMechanisms(GetGssapiMechanism());
+						request.JK(mechanisms.Length);
+						for(i=0;i<mechanisms.Length;i++) {
+							oidBuffer=new SshDataBuffer();
+							oidBuffer.qM(mechanisms[i]);
+							request.YE(oidBuffer.pA());
+						}
+						reply=this.SendAndAwaitReply(request,new byte[]{60,51});
+						if(SshTransportBase.GetMessageType(reply)==60) {
+							isKerberos=true;
+							realm=kerberosRealm;
+							kerberos.SetProtocol(
+								AlgorithmNames.GetGssMechanismFromOid(reply.xr()));
+							isKerberos=kerberos.IsKerberos();
+							hasPassword=GetHostKeyAlgorithms()!=(null)&&GetHostKeyAlgorithms().Length>0;
+							if(isKerberos&&(realm==null||
+										realm.Length==0)&&
+										(z()==null||
+										z().Length==0||
+										hasPassword)) {
+								Log(
+									"Looking up default Kerberos Realm.");
+								realm=kerberos.GetDefaultRealm((string)null);
+							}
+							if(realm!=null&&realm.Length>0) {
+								Log(
+									"Using Kerberos Realm "+
+									"'"+realm+"'.");
+							}
+							if(hasPassword) {
+								kerberos.SetCredentials(
+									GetKeepAliveCountMax()+
+									(isKerberos?"@"+realm:"")
+								,null,GetHostKeyAlgorithms());
+							}
+							servicePrincipal=z();
+							if(isKerberos&&(servicePrincipal==null||
+										servicePrincipal.Length==0)) {
+								servicePrincipal="host/"+
+									GetConnectionString()+"@"+realm;
+							}
+							if(isKerberos) {
+								Log(
+									"Acquiring client Kerberos "+
+									"credentials with service principal "+
+									"'"+servicePrincipal+"'.");
+							}
+							micData=new SshPacket();
+							micData.YE(GetSessionId());
+							micData.Jf(50);
+							micData.X(userName,"UTF-8");
+							micData.X(serviceName,"US-ASCII");
+							micData.Yn("gssapi-with-mic");
+							kerberos.AcquireCredentials(servicePrincipal,false);
+							serverToken=(null);
+							clientToken=(null);
+							continueNeeded=true;
+							while(continueNeeded) {
+								Log("Calling InitializeSecurityContext."+
+									(serverToken!=(null)?
+									" Server Token has "+
+									serverToken.Length+" bytes.":""));
+								continueNeeded=kerberos.Authenticate(
+									servicePrincipal,kerberosDelegation,false,serverToken,out clientToken);
+								if(continueNeeded) {
+									request=SshTransportBase.CreatePacket(61);
+									request.YE(clientToken);
+									reply=this.SendAndAwaitReply(request,new byte[]{61,51});
+									if(SshTransportBase.GetMessageType(reply)!=61) {
+										Log(
+											"GSSAPI-WITH-MIC authentication "+
+											"failed - invalid server "+
+											"response");
+										break;
+									}
+									serverToken=reply.xr();
+								}
+							}
+							if(clientToken!=(null)&&clientToken.Length>0) {
+								request=SshTransportBase.CreatePacket(61);
+								request.YE(clientToken);
+								SendPacket(request);
+							}
+							Log(
+								"Authenticating with username "+
+								"'"+kerberos.GetUserName()+"'.");
+							Log("Signing GSSAPI MIC packet.");
+							mic=kerberos.SignData(micData.O());
+							request=SshTransportBase.CreatePacket(66);
+							request.YE(mic);
+							reply=this.SendAndAwaitReply(request,new byte[]{52,51,64});
+						}
+					}
+					finally {
+						kerberos.Close();
+					}
+					if(doNotRepeatAuthMethods) {
+						attempted[5]=true;
+					}
+				}
+				else if(ByteUtil.Jr(methodList,"password")&&
+						password!=(null)&&password.Length>0&&!attempted[2]) {
+					methodName="Password";
+					Log(
+						"Attempting password authentication.");
+					request.X("password","US-ASCII");
+					request.Jn(false);
+					request.X(password,"UTF-8");
+					reply=this.SendAndAwaitReply(request,new byte[]{52,51,60});
+					if(SshTransportBase.GetMessageType(reply)==60) {
+						Log("SSHHost has requested that the user "+
+							"change their password.");
+						newPassword=new string[1];
+						newPassword[0]="";
+						PromptUser("",
+							"Please enter a new password.","New password: ",
+							newPassword,true);
+						if(newPassword[0]==(null)) {
+							newPassword[0]="";
+						}
+						Log("Requesting new user password.");
+						request=SshTransportBase.CreatePacket(50);
+						request.X(userName,"UTF-8");
+						request.X(serviceName,"US-ASCII");
+						request.X("password","US-ASCII");
+						request.Jn(true);
+						request.X(password,"UTF-8");
+						request.X(newPassword[0],"UTF-8");
+						reply=this.SendAndAwaitReply(
+							request,new byte[]{52,51});
+						if(SshTransportBase.GetMessageType(reply)!=51) {
+							password=newPassword[0];
+						}
+					}
+					if(doNotRepeatAuthMethods) {
+						attempted[2]=true;
+					}
+				}
+				else if(ByteUtil.Jr(methodList,"keyboard-interactive")&&
+						!attempted[4]) {
+					methodName="Keyboard-Interactive";
+					Log(
+						"Attempting keyboard-interactive "+
+						"authentication.");
+					request.X("keyboard-interactive","US-ASCII");
+					request.Yn("");
+					request.Yn("");
+					reply=this.SendAndAwaitReply(request,
+						new byte[]{52,60,51});
+					while(SshTransportBase.GetMessageType(reply)==60) {
+						name=reply.xy();
+						instruction=reply.xy();
+						reply.xy();
+						promptCount=reply.xi();
+						response=new string[1];
+						response[0]="";
+						request=SshTransportBase.CreatePacket(61);
+						request.JK(promptCount);
+						if(promptCount==0) {
+							PromptUser(name,instruction,
+								"",response,false);
+						}
+						else {
+							for(i=0;i<promptCount;i++) {
+								promptText=reply.xy();
+								echo=
+									reply.E();
+								if(ndX.K(
+										promptText.ToLower().Trim(),
+										passwordPrompt.ToLower())) {
+									response[0]=password;
+								}
+								PromptUser(name,instruction,promptText,response,
+									echo);
+								if(response[0]==(null)) {
+									response[0]="";
+								}
+								request.Yn(response[0]);
+								response[0]="";
+							}
+						}
+						reply=this.SendAndAwaitReply(request,
+							new byte[]{52,60,51});
+					}
+					if(doNotRepeatAuthMethods) {
+						attempted[4]=true;
+					}
+				}
+				else {
+					message=
+						"Cannot authenticate with provided credentials. "+
+						"The following authentication methods are available "+
+						"for this user: "+methods+".";
+					throw new SshException(1032,message);
+				}
+				if(SshTransportBase.GetMessageType(reply)==51) {
+					methods=reply.xy();
+					partialSuccess=reply.E();
+					if(!partialSuccess) {
+						message=
+							methodName+" authentication failed. The following "+
+							"authentication methods are available for this "+
+							"user: "+methods+".";
+						throw new SshException(1032,message);
+					}
+				}
+				Log(
+					methodName+" "+
+					"authentication succeeded.");
+			}
+			if(ServerCompression.Equals("zlib@openssh.com")) {
+				InitializeDecompression();
+			}
+			Log(
+				"Successfully authenticated user for service "+
+				"\""+serviceName+"\".");
+			ServiceAccepted=true;
+		}
+		protected internal void SendWindowChange(SshChannel2 channel,int width,int height,bool inPixels) {
+			int channelId=channel.GetLocalId();
+			Log(
+				"Attempting to update terminal size "+
+				"for channel ["+channelId+"].");
+			SshPacket packet=SshTransportBase.CreatePacket(98);
+			packet.JK(channel.GetRemoteId());
+			packet.Yn("window-change");
+			packet.Jn(false);
+			packet.JK(inPixels?0:width);
+			packet.JK(inPixels?0:height);
+			packet.JK(inPixels?width:0);
+			packet.JK(inPixels?height:0);
+			SendPacket(packet);
+			Log(
+				"Successfully update terminal size for "+
+				"channel ["+channelId+"].");
+		}
+		protected internal override bool ProcessMessage(SshPacket packet) {
+			string message;
+			if(KeyExchangeState!=4) {
+				return ProcessKeyExchangeMessage(packet);
+			}
+			switch(SshTransportBase.GetMessageType(packet)) {
+				case 53:
+					Log(
+						"Userauth banner: "+
+						packet.YK("UTF-8"));
+					break;
+				case 64:
+					message="("+
+						packet.xi()+
+						"."+
+						packet.xi()+") "+
+						packet.YK("UTF-8");
+					OnErrorMessage(1032,message);
+					break;
+				default:
+					return base.ProcessMessage(packet);
+			}
+			return true;
+		}
+		protected internal byte[] ParsePublicKey(string keyText,string[] algorithm) {
+			string[] parts;
+			try {
+				if(ByteUtil.Gy(keyText)) {
+					return SshConstants.k;
+				}
+				parts=ByteUtil.f(keyText," ",true,false);
+				if(parts.Length!=3) {
+					return SshConstants.k;
+				}
+				if(algorithm!=null&&algorithm.Length>0) {
+					algorithm[0]=parts[0];
+				}
+				return ByteUtil.c(parts[1]);
+			}
+			catch(Exception) { }
+			return SshConstants.k;
+		}
+		private string FormatUnixTime(long seconds) {
+			nty time=new nty("19700101000000+00:00").A((int)seconds);
+			string text=time.X("yyyy-MM-dd HH:mm:ss");
+			return text;
+		}
+		protected internal System.Collections.Hashtable ParseSignedHostKey(byte[] certBlob) {
+			System.Collections.Hashtable result=
+				new System.Collections.Hashtable();
+			CollectionUtil.n(result,"HostKey",certBlob);
+			CollectionUtil.n(result,"CAKey",SshConstants.k);
+			CollectionUtil.n(result,"Result","True");
+			try {
+				SshPacket reader=new SshPacket(certBlob);
+				string certType=reader.xy();
+				byte[] nonce=reader.xr();
+				byte[] exponent=reader.xr();
+				byte[] modulus=reader.xr();
+				byte[] serial=reader.Yb(8);
+				int certKind=reader.xi();
+				string keyId=reader.xy();
+				byte[] principals=reader.xr();
+				long validAfter=reader.xT();
+				long validBefore=reader.xT();
+				byte[] criticalOptions=reader.xr();
+				byte[] extensions=reader.xr();
+				byte[] reserved=reader.xr();
+				byte[] signatureKey=reader.xr();
+				SshPacket keyReader=new SshPacket(signatureKey);
+				string caKeyType=keyReader.xy();
+				byte[] caExponent=keyReader.xr();
+				byte[] caModulus=keyReader.xr();
+				long now=ByteUtil.G();
+				if(now<validAfter||now>validBefore) {
+					object[] parts=new object[5];
+					parts[0]="The server host key is expired.(valid after: ";
+					parts[1]=FormatUnixTime(validAfter);
+					parts[2]="  valid before: ";
+					parts[3]=FormatUnixTime(validBefore);
+					parts[4]=").";
+					Log(string.Concat(parts));
+					CollectionUtil.n(result,"Result","False");
+				}
+				else if(certKind!=2) {
+					Log("The server host key certificate is not a host certificate.");
+					CollectionUtil.n(result,"Result","False");
+				}
+				else {
+					int signedLength=reader.i();
+					reader.y();
+					byte[] signedBytes=reader.Yb(signedLength);
+					byte[] signatureBlob=reader.xr();
+					keyReader=new SshPacket(signatureBlob);
+					string signatureType=keyReader.xy();
+					byte[] signature=keyReader.xr();
+					if(!CryptoUtil.S(
+							(object)new System.Security.Cryptography.
+							RSAParameters() {
+								Exponent=caExponent,Modulus=caModulus
+							},signature,signedBytes,"SHA1")) {
+						Log("Failed to verify signed host key.");
+						CollectionUtil.n(result,"Result","False");
+					}
+				}
+				SshPacket hostKeyPacket=new SshPacket();
+				hostKeyPacket.Yn("ssh-rsa");
+				hostKeyPacket.YE(exponent);
+				hostKeyPacket.YE(modulus);
+				CollectionUtil.n(result,"HostKey",hostKeyPacket.O());
+				CollectionUtil.n(result,"CAKey",signatureKey);
+			}
+			catch(Exception ex) {
+				Log(
+					"Failed to parse signed host key: "+
+					SshException.j(ex));
+				CollectionUtil.n(result,"Result","False");
+			}
+			return result;
+		}
+		private bool ProcessKeyExchangeMessage(SshPacket packet) {
+			string message;
+			if(AlgorithmNames.IsGroupExchangeName(KeyExchangeAlgorithm)) {
+				switch(SshTransportBase.GetMessageType(packet)) {
+					case 31:
+						if(KeyExchangeState!=1) {
+							message =
+								"Received unexpected message SSH_MSG_KEX_DH_GEX_"+
+								"GROUP from server.";
+							throw new SshException(13003,message);
+						}
+						HandleDhGroupReply(packet);
+						KeyExchangeState=2;
+						break;
+					case 33:
+						if(KeyExchangeState!=2) {
+							message =
+								"Received unexpected message SSH_MSG_KEX_DH_GEX_"+
+								"REPLY from server.";
+							throw new SshException(13003,message);
+						}
+						VerifyDhReply(packet);
+						KeyExchangeState=3;
+						break;
+					default:
+						return base.ProcessMessage(packet);
+				}
+			}
+			else {
+				switch(SshTransportBase.GetMessageType(packet)) {
+					case 31:
+						if(KeyExchangeState!=1) {
+							message =
+								"Received unexpected message SSH_MSG_KEXDH_REPLY "+
+								"from server.";
+							throw new SshException(13003,message);
+						}
+						VerifyDhReply(packet);
+						KeyExchangeState=3;
+						break;
+					default:
+						return base.ProcessMessage(packet);
+				}
+			}
+			return true;
+		}
+		protected internal void OnSessionEvent(
+				string host,int port,int attempt,int remaining,
+				int maxRetries,int interval,int reserved1,int reserved2,bool[] cancel) { }
+		public override void OnDisconnectEvent(int code,string description) {
+			base.OnDisconnectEvent(code,description);
+			if(eventSink!=(null)) {
+				eventSink.uk(code,description);
+			}
+		}
+		public override void OnDebugMessage(
+			string message,int level,string data,string extra) {
+			if(eventSink!=(null)) {
+				eventSink.vg(message,level,data);
+			}
+		}
+		public override void OnClosed(int code,string description) {
+			base.OnClosed(code,description);
+			if(eventSink!=(null)) {
+				eventSink.ut(code,description);
+			}
+			ServiceAccepted=false;
+			System.Collections.Hashtable channels=GetChannels();
+			System.Collections.IEnumerator keys=CollectionUtil.G(channels);
+			while(keys.MoveNext()) {
+				channels.Remove((string)keys.Current);
+			}
+		}
+		public override void OnErrorMessage(int code,string message) {
+			if(eventSink!=(null)) {
+				eventSink.uB(code,message);
+			}
+		}
+		protected internal override void OnChannelOpened(SshChannel2 channel) {
+			if(eventSink!=(null)) {
+				eventSink.ag(string.Concat((object)channel.GetLocalId()));
+			}
+		}
+		protected internal override void OnChannelClosed(SshChannel2 channel) {
+			if(eventSink!=(null)) {
+				eventSink.aW(string.Concat((object)channel.GetLocalId()));
+			}
+		}
+		protected internal override void OnChannelEof(SshChannel2 channel) {
+			if(eventSink!=(null)) {
+				eventSink.ax(string.Concat((object)channel.GetLocalId()));
+			}
+		}
+		protected internal override void OnChannelData(SshChannel2 channel,SshPacket packet) {
+			if(eventSink!=(null)) {
+				eventSink.ua(channel.GetChannelArgs(),packet.xr());
+			}
+		}
+		protected internal override void HandleChannelRequest(
+			SshChannel2 channel,string requestType,SshPacket packet,bool[] handled) {
+			if(eventSink!=(null)) {
+				eventSink.Ys(channel.GetChannelArgs(),requestType,packet.O(),handled);
+			}
+		}
+		protected internal override void HandleUnknownRequest(
+			SshChannel2 channel,string requestType,SshPacket packet) {
+			if(eventSink!=(null)) {
+				eventSink.vM(channel.GetChannelArgs(),requestType,packet.O());
+			}
+		}
+		protected internal override void OnChannelWritable(SshChannel2 channel) {
+			if(eventSink!=(null)) {
+				eventSink.aM(channel.GetChannelArgs());
+			}
+		}
+		protected internal void NotifyAuthMethods(string[] methods) {
+			if(this.authListener!=(null)) {
+				this.authListener.aN(methods);
+			}
+		}
+		protected internal void NotifyHostKeyVerify(
+				byte[] hostKey,string fingerprint,string keyAlgorithm,
+				string certSubject,string certIssuer,string status,bool[] accept) {
+			if(this.authListener!=(null)) {
+				this.authListener.Q(hostKey,fingerprint,keyAlgorithm,certSubject,certIssuer,status,accept);
+			}
+		}
+		protected internal override void Log(string message) {
+			if(this.authListener!=(null)) {
+				this.authListener.ae(message);
+			}
+		}
+		protected internal void PromptUser(string name,string instruction,
+				string prompt,string[] response,bool echo) {
+			if(this.authListener!=(null)) {
+				this.authListener.QR(name,instruction,prompt,response,echo);
+			}
+		}
+		protected internal override void AllowChannelOpen(
+			string channelType,string originator,byte[] data,bool[] accept) {
+			if(eventSink!=(null)) {
+				eventSink.Yv(channelType,originator,data,accept);
+			}
+		}
+	}
+}

@@ -1,0 +1,43 @@
+using System;
+
+namespace RssDataProvider
+{
+	/// <summary>
+	/// Parses an EC SubjectPublicKeyInfo. Only the id-ecPublicKey algorithm OID is accepted.
+	/// </summary>
+	internal sealed class EcPublicKeyDer : EcKeyBase
+	{
+		public EcPublicKeyDer(byte[] data, string provider)
+		{
+			Asn1Writer reader = new Asn1Writer(data);
+			try
+			{
+				reader.o();
+			}
+			catch (Exception)
+			{
+				string text = "Error decoding key: password was incorrect.";
+				throw new FtpException2(280, text);
+			}
+			Asn1Writer algorithmReader = reader.M();
+			if (!"1.2.840.10045.2.1".Equals(algorithmReader.ph()))
+			{
+				throw new FtpException2(280, "Unknown EC public key format.");
+			}
+			string curveOid = null;
+			// The parameters are either an explicit curve SEQUENCE or a named-curve OID.
+			if ((algorithmReader.po() & 0x10) == 16)
+			{
+				EcDomainParameters curveParameters = EcPrivateKeyDer.ParseCurveParameters(algorithmReader.pE());
+				curveOid = EcCurveUtilities.f(GetCurveSize(curveParameters));
+			}
+			else
+			{
+				curveOid = algorithmReader.ph();
+			}
+			SetPublicPoint(reader.pQ(), curveOid);
+			CurveIdentifier = EcCurveUtilities.T(curveOid);
+			Initialize(provider);
+		}
+	}
+}

@@ -1,0 +1,9 @@
+namespace RssDataProvider
+{
+	/// <summary>
+	/// Exposes a single integer count.
+	/// </summary>
+	internal interface ICounter {
+		int GetCount();
+	}
+}

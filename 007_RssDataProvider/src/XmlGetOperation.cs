@@ -1,0 +1,305 @@
+using System;
+using System.Runtime.Remoting.Messaging;
+
+namespace RssDataProvider
+{
+	/// <summary>Retrieve data from an XML document.</summary>
+	internal class XmlGetOperation : FeedRequestBase, IOperation, IConfigurable
+	{
+		internal string PathDelimiter = "|";
+		internal int RowScanDepth = 0;
+		internal FieldTypeCache TypeMapper = new FieldTypeCache(true);
+		internal TypeMap<string, int> DelimitedColumns = new TypeMap<string, int>();
+		internal int RowCount = 0;
+		internal string[] ColumnNames = null;
+
+		/// <summary>Return the info about this method</summary>
+		/// <returns>The info about this method</returns>
+		public string GetDescription()
+		{
+			string info =
+
+				"<mirorel:info desc='Get, put, or post an XML file using the specified URI.'> " +
+				FeedRequestBase.NamespaceDeclaration +
+				FeedRequestBase.ConnectionInputs +
+				FeedRequestBase.OAuthInputs +
+				FeedRequestBase.UriInput +
+				FeedRequestBase.TextInput +
+				FeedRequestBase.CharsetInput +
+				"<input name=user                     desc='The username used for authentication.' />" + 
+				"<input name=password                 desc='The password used for authentication.' />" + 
+				"<input name=kerberostoken            desc='The Kerberos token used for authentication.' />" + 
+				"<input name=paramname#               desc='The name for each parameter to pass with the request.'/>" + 
+				"<input name=paramvalue#              desc='The value for each parameter to pass with the request.'/>" + 
+				"<input name=cookie:*                 desc='Any cookies that should be added to the request.' />" + 
+				"<input name=method                   desc='The HTTP method to use.' values='GET, POST, PUT, DELETE, MERGE' default='GET'/>" + 
+				"<input name=data                     desc='Data to include in the PUT or the POST. To post a file use a file:// URI.' default='' />" + 
+				"<input name=contenttype              desc='The content type of the POST. Relevant only if data is specified.' default='' />" + 
+				"<input name=pathdelimiter              desc='The delimiter to use when creating attributes to replace xpath and index chars (/ and [).'/>" + 
+				"<input name=repeatelement#           desc='The XPath to an element that is repeated in the document (for example, /rss/channel/item).' default='/' />" +
+				"<input name=subrepeatelement#        desc='The XPath of the sub-repeat element.'/>" + 
+				"<input name=indexparentnodes         desc='Multiple occurrences of the same element will be indexed if this is set to true.  If set to false, multiple occurrences will be combined into an array.' default='TRUE' values='TRUE, FALSE'/>" +
+				"<input name=resultcodexpath          desc='The XPath of the result code element in the response.'/>" +
+				"<input name=resultsuccesscode        desc='The success code of the value located at resultcodexpath that is used to verify and identify the request as being successful.'/>" +
+				"<input name=errormsgxpath            desc='The XPath of the error message returned in the response.'/>" +
+				"<input name=decoding                 desc='Specifies how to decode the response data.  This is useful if response data is encoded.'  default='NONE' values='NONE,BASE64,HTML,XML'/>" +
+				"<input name=sorttablecolumns         desc='Specifies whether to sort table columns alphabetically or to maintain the order they are listed in the XML.'/>" +
+				"<output name='*'                     desc='The elements and the attributes found within each item element.' />" +
+				"</mirorel:info>";
+
+			return info;
+		}
+
+		public void Execute(ConfigSource p)
+		{
+			RowScanDepth = StringUtil2.Cv(p.vI("RowScanDepth"), 100);
+			int limit = StringUtil2.Cv(p.vI("PageSize"), 1000);
+
+			if (RowScanDepth < limit)
+			{
+				limit = RowScanDepth;
+			}
+
+			//set up the path delimiter
+			this.PathDelimiter = StringUtil2.Cm(p.vI("pathdelimiter"), "|").Substring(0, 1);
+
+			encodingMode = StringUtil2.Cm(p.vI("decoding"), "NONE").ToUpper();
+
+			if (StringUtil.P(encodingMode, "HTML") || StringUtil.P(encodingMode, "XML"))
+			{
+				decodeContent = false;
+			}
+			else
+			{
+				decodeContent = true;
+			}
+
+
+			Handler = new DataPusher(p);
+			Handler.Rl(this);
+			Handler.RF(limit);
+			Handler.b(true);
+			Handler.V(false);
+			Handler.Rn(false);
+			Handler.E(true);
+			Handler.Rt(this.PathDelimiter[0]);
+			Handler.G(true);
+
+
+			//set the query, if present
+			global::ColumnMap query = new global::ColumnMap();
+			bool tempBool;
+
+			tempBool = StringUtil2.XO(p.vI("resultcodexpath"));
+			if (!tempBool)
+			{
+				query.Q(p.vI("resultcodexpath"), "resultcodexpath");
+			}
+
+			tempBool = StringUtil2.XO(p.vI("resultsuccesscode"));
+			if (!tempBool)
+			{
+				query.Q(p.vI("resultsuccesscode"), "resultsuccesscode");
+			}
+
+			tempBool = StringUtil2.XO(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")));
+			if (!tempBool)
+			{
+				query.Q(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")), "errormsgxpath");
+			}
+
+
+			global::ItemList<string> repeatelements = new global::ItemList<string>();
+
+			for (int i = 0; i < p.vU().CB("repeatelement"); i++)
+			{
+				repeatelements.Add(p.Av("repeatelement", i));
+			}
+
+			bool indexparentchildren = StringUtil2.CQ(p.vI("indexparentnodes"), true);
+			Handler.c(indexparentchildren);
+
+			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
+
+			for (int i = 0; i < p.vU().CB("subrepeatelement"); i++)
+			{
+				subrepeatelements.Add(p.Av("subrepeatelement", i));
+			}
+
+			Handler.s(subrepeatelements);
+
+			Handler.T(query, repeatelements, StringUtil2.CQ(p.vI("getallrepeatelementtags"), true));
+			ExecuteRequest(p);
+
+
+			if (LastError != null)
+			{
+				throw LastError;
+			}
+
+
+			TypeMap<string, StringList<string>> keywords = Handler.G();
+
+			if (keywords.ContainsKey("resultcodexpath"))
+			{
+				if (!keywords.h("resultcodexpath").M(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
+				{
+					//There was an error on query return
+					throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).M(0));
+				}
+			}
+			else if (keywords.ContainsKey("errormsgxpath"))
+			{
+				throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).M(0));
+			}
+
+			this.schemaReset(p);
+		}
+
+		public void Prepare(ConfigSource p)
+		{
+		}
+
+		public void ProcessRows(global::ItemList<ConfigReader> rows)
+		{
+			RowEnumerator<ConfigReader> rowIt = rows.u();
+
+			try
+			{
+				while (rowIt.MoveNext())
+				{
+					ConfigReader record = rowIt.Current;
+
+					RowCount += 1;
+
+					if (RowScanDepth > 0 && RowCount > RowScanDepth)
+					{
+						Cancel();
+
+						return;
+					}
+
+					if (ColumnNames == null)
+					{
+						ColumnNames = new string[((global::ColumnMap) record.CW()).b()];
+						DictionaryCursor names = StringUtil2.JX((global::ColumnMap) record.CW());
+
+						while (names.Cd())
+						{
+							string columnName = (string) names.CR();
+							int indexno = (int) ((global::ColumnMap) record.CW()).T(columnName);
+
+							ColumnNames[indexno] = columnName;
+						}
+					}
+					int i = 0;
+
+					while (i < ColumnNames.Length)
+					{
+						if (record.CB(i) > 1)
+						{
+							if (!DelimitedColumns.ContainsKey(ColumnNames[i]))
+							{
+								DelimitedColumns.b(ColumnNames[i], i);
+							}
+							TypeMapper.SetDeclaredType(ColumnNames[i], "string");
+						}
+
+						TypeMapper.Infer(ColumnNames[i], record.JO(i, 0));
+						i++;
+					}
+				}
+			} finally
+			{
+				IDisposable dResource;
+
+				dResource = rowIt as IDisposable;
+
+
+				if (!(dResource == null))
+				{
+					dResource.Dispose();
+				}
+			}
+		}
+
+		private void schemaReset(ConfigSource p)
+		{
+			if (ColumnNames == null)
+			{
+				return;
+			}
+
+			bool tempBool;
+
+			tempBool = StringUtil2.CQ(p.vI("sorttablecolumns"), true);
+			if (tempBool)
+			{
+				ColumnNames = StringUtil2.Ad(ColumnNames);
+			}
+
+			for (int i = 0; i < ColumnNames.Length; i++)
+			{
+				p.vp().Cd("*");
+				p.AC("ColumnName", safeColName(ColumnNames[i]));
+				p.AC("TableName", p.vI("TableName"));
+				p.AC("IsKey", "false");
+				p.AC("DataTypeName", TypeMapper.GetTypeName(ColumnNames[i]));
+				p.AC("ColumnSize", TypeMapper.GetFieldSize(ColumnNames[i]) + "");
+				p.AC("Required", "false");
+				p.AC("IsReadOnly", "false");
+				p.AC("Description", "This is a generated column, no description is available.");
+				p.AC("other:xPath", cleanPath(ColumnNames[i]));
+
+				tempBool = DelimitedColumns.ContainsKey(ColumnNames[i]);
+				if (tempBool)
+				{
+					p.AC("other:valueFormat", "delimited");
+				}
+
+				p.AC("@isschema", "true");
+				p.vt();
+			}
+		}
+
+		/// <summary>Converts a column name into an XPath compliant string.</summary>
+		private string safeColName(string colname)
+		{
+			string col;
+
+			bool tempBool;
+
+			tempBool = colname.StartsWith(PathDelimiter);
+			if (tempBool)
+			{
+				colname = colname.Substring(PathDelimiter.Length);
+			}
+
+			//replace all delimiters with underscores
+			colname = StringUtil2.tH(colname, PathDelimiter, "_");
+
+			col = StringUtil2.XC(colname);
+
+			return col;
+		}
+
+		/// <summary>Converts a delimited path into a standard XPath path.</summary>
+		private string cleanPath(string path)
+		{
+			string retPath;
+
+			bool tempBool;
+
+			tempBool = path.StartsWith(PathDelimiter);
+			if (tempBool)
+			{
+				path = path.Substring(PathDelimiter.Length);
+			}
+
+			retPath = StringUtil2.tH(path, PathDelimiter, "/");
+
+			return retPath;
+		}
+	}
+
+}

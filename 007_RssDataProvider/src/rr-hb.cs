@@ -1,0 +1,614 @@
+using System;
+
+namespace RssDataProvider
+{
+    internal sealed class PfxDocument : Asn1Sequence
+    {
+        internal Asn1Version version = new Asn1Version();
+
+        internal ContentInfo authSafeInfo = new ContentInfo();
+
+        internal AuthenticatedSafe macData = new AuthenticatedSafe();
+
+        private bool macDataChecked = false;
+
+        public PfxDocument()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.version.EncodeTo(writer);
+            this.authSafeInfo.EncodeTo(writer);
+            if (this.macData.Kn())
+            {
+                this.macData.EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int e)
+        {
+            e = this.version.OK(a, e);
+            int result;
+            if (!this.version.dor)
+            {
+                result = e;
+            }
+            else
+            {
+                e = this.authSafeInfo.OK(a, e);
+                if (!this.authSafeInfo.dor)
+                {
+                    result = e;
+                }
+                else
+                {
+                    if (!this.macDataChecked)
+                    {
+                        if (e >= a.Length)
+                        {
+                            result = e;
+                            return result;
+                        }
+                        this.CheckMacData(a, e);
+                    }
+                    if (this.macData.Kn())
+                    {
+                        e = this.macData.OK(a, e);
+                    }
+                    e = this.o(a, e);
+                    result = e;
+                }
+            }
+            return result;
+        }
+
+        private void CheckMacData(byte[] a, int e)
+        {
+            if (this.h(a, e) == 48)
+            {
+                this.macData.u(true);
+            }
+            this.macDataChecked = true;
+        }
+    }
+
+    internal sealed class AuthenticatedSafe : Asn1Sequence
+    {
+        internal Asn1Integer contentInfos = new Asn1Integer();
+
+        internal Asn1OctetString dataInfo = new Asn1OctetString();
+
+        internal Asn1Null encryptedInfo = new Asn1Null();
+
+        private bool encryptedInfoChecked = false;
+
+        public AuthenticatedSafe()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.contentInfos.EncodeTo(writer);
+            this.dataInfo.EncodeTo(writer);
+            if (this.encryptedInfo.Kn())
+            {
+                this.encryptedInfo.EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int e)
+        {
+            e = this.contentInfos.OK(a, e);
+            int result;
+            if (!this.contentInfos.dor)
+            {
+                result = e;
+            }
+            else
+            {
+                e = this.dataInfo.OK(a, e);
+                if (!this.dataInfo.dor)
+                {
+                    result = e;
+                }
+                else
+                {
+                    if (!this.encryptedInfoChecked)
+                    {
+                        if (e >= a.Length)
+                        {
+                            result = e;
+                            return result;
+                        }
+                        this.CheckEncryptedInfo(a, e);
+                    }
+                    if (this.encryptedInfo.Kn())
+                    {
+                        e = this.encryptedInfo.OK(a, e);
+                    }
+                    e = this.o(a, e);
+                    result = e;
+                }
+            }
+            return result;
+        }
+
+        private void CheckEncryptedInfo(byte[] a, int e)
+        {
+            this.encryptedInfo.u(this.h(a, e) == 2);
+            this.encryptedInfoChecked = true;
+        }
+    }
+
+    internal sealed class ContentInfoSequence : Asn1SequenceOf
+    {
+        public ContentInfoSequence()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            for (int i = 0; i < this.R.k(); i++)
+            {
+                if (!(this.R.f(i) is ContentInfo))
+                {
+                    throw new XmlWriterException(222, "Type validation error in ContentInfos.");
+                }
+                ((ContentInfo)this.R.f(i)).EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override Asn1Sequence CreateItem()
+        {
+            Asn1Sequence result = new ContentInfo();
+            return result;
+        }
+    }
+
+    internal sealed class SafeContentsSequence : Asn1SequenceOf
+    {
+        public SafeContentsSequence()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            for (int i = 0; i < this.R.k(); i++)
+            {
+                if (!(this.R.f(i) is SafeContents))
+                {
+                    throw new XmlWriterException(222, "Type validation error in SafeContents.");
+                }
+                ((SafeContents)this.R.f(i)).EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override Asn1Sequence CreateItem()
+        {
+            Asn1Sequence result = new SafeContents();
+            return result;
+        }
+    }
+
+    internal sealed class SafeContents : Asn1Sequence
+    {
+        internal SafeContentsOid contentType = new SafeContentsOid();
+
+        internal ExplicitTaggedValue content = new ExplicitTaggedValue(160);
+
+        internal AttributeSet attributes = new AttributeSet();
+
+        private bool attributesChecked = false;
+
+        public SafeContents()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.contentType.EncodeTo(writer);
+            this.content.EncodeTo(writer);
+            if (this.attributes.Kn())
+            {
+                this.attributes.L(49);
+                this.attributes.EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int b)
+        {
+            b = this.contentType.OK(a, b);
+            if (!this.contentType.dor)
+            {
+                return b;
+            }
+            if (this.contentType.B.Equals("1.2.840.113549.1.12.10.1.2"))
+            {
+                b = this.content.s(a, b, new ShroudedKeyBag());
+                if (!this.contentType.dor)
+                {
+                    return b;
+                }
+            }
+            else if (this.contentType.B.Equals("1.2.840.113549.1.12.10.1.3"))
+            {
+                b = this.content.s(a, b, new CertBagSet());
+                if (!this.contentType.dor)
+                {
+                    return b;
+                }
+            }
+            if (b < a.Length)
+            {
+                if (!this.attributesChecked)
+                {
+                    this.CheckAttributes(a, b);
+                }
+                if (this.attributes.Kn())
+                {
+                    b = this.attributes.OK(a, b);
+                }
+            }
+            b = this.o(a, b);
+            return b;
+        }
+
+        private void CheckAttributes(byte[] a, int b)
+        {
+            if (this.h(a, b) == 49)
+            {
+                this.attributes.u(true);
+            }
+            else
+            {
+                this.attributes.u(false);
+            }
+            this.attributesChecked = true;
+        }
+    }
+
+    internal sealed class SafeContentsOid : Asn1ObjectIdentifier
+    {
+    }
+
+    internal class AttributePairBase : Asn1Sequence
+    {
+        internal Nto first = new Nto();
+
+        internal Ntw second = new Ntw();
+
+        public AttributePairBase()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.first.EncodeTo(writer);
+            this.second.EncodeTo(writer);
+            writer.pi();
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int b)
+        {
+            b = this.first.OK(a, b);
+            int result;
+            if (!this.first.dor)
+            {
+                result = b;
+            }
+            else
+            {
+                b = this.second.OK(a, b);
+                if (!this.second.dor)
+                {
+                    result = b;
+                }
+                else
+                {
+                    b = this.o(a, b);
+                    result = b;
+                }
+            }
+            return result;
+        }
+    }
+
+    internal sealed class AttributePair : AttributePairBase
+    {
+    }
+
+    internal sealed class AttributeSet : Asn1SequenceOf
+    {
+        public AttributeSet()
+        {
+            this.n = 49;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            for (int i = 0; i < this.R.k(); i++)
+            {
+                if (!(this.R.f(i) is AttributePair))
+                {
+                    throw new XmlWriterException(222, "Type validation error in PKCS12AttrSet.");
+                }
+                ((AttributePair)this.R.f(i)).EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override Asn1Sequence CreateItem()
+        {
+            Asn1Sequence result = new AttributePair();
+            return result;
+        }
+    }
+
+    internal sealed class SafeBag : Asn1Sequence
+    {
+        internal static char[] SpecialChars = null;
+
+        internal Asn1Version bagId = new Asn1Version();
+
+        internal Asn1Algorithm bagValue = new Asn1Algorithm();
+
+        internal Asn1Data bagAttributes = new Asn1Data();
+
+        internal TaggedValue bagExtra = new TaggedValue();
+
+        private bool bagExtraChecked = false;
+
+        public SafeBag()
+        {
+            this.n = 48;
+            this.bagExtra.u(false);
+            this.bagExtra.n = 160;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.bagId.EncodeTo(writer);
+            this.bagValue.EncodeTo(writer);
+            this.bagAttributes.EncodeTo(writer);
+            if (this.bagExtra.Kn())
+            {
+                this.bagExtra.L(160);
+                this.bagExtra.EncodeTo(writer);
+            }
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int b)
+        {
+            int num = b + this.l;
+            b = this.bagId.OK(a, b);
+            int result;
+            if (!this.bagId.dor)
+            {
+                result = b;
+            }
+            else
+            {
+                b = this.bagValue.OK(a, b);
+                if (!this.bagValue.dor)
+                {
+                    result = b;
+                }
+                else
+                {
+                    b = this.bagAttributes.OK(a, b);
+                    if (!this.bagAttributes.dor)
+                    {
+                        result = b;
+                    }
+                    else
+                    {
+                        if (b == num)
+                        {
+                            b = this.o(a, b);
+                            result = b;
+                        }
+                        else
+                        {
+                            if (!this.bagExtraChecked)
+                            {
+                                if (b >= a.Length)
+                                {
+                                    result = b;
+                                    return result;
+                                }
+                                this.CheckBagExtra(a, b);
+                            }
+                            if (this.bagExtra.Kn())
+                            {
+                                b = this.bagExtra.OK(a, b);
+                            }
+                            b = this.o(a, b);
+                            result = b;
+                        }
+                    }
+                }
+            }
+            return result;
+        }
+
+        private void CheckBagExtra(byte[] a, int b)
+        {
+            if (this.h(a, b) == 160)
+            {
+                this.bagExtra.u(true);
+            }
+            this.bagExtraChecked = true;
+        }
+    }
+
+    internal class ShroudedKeyPair : Asn1Sequence
+    {
+        internal EncryptedAlgorithm algorithm = new EncryptedAlgorithm();
+
+        internal Asn1OctetString data = new Asn1OctetString();
+
+        public ShroudedKeyPair()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.algorithm.EncodeTo(writer);
+            this.data.EncodeTo(writer);
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int b)
+        {
+            b = this.algorithm.OK(a, b);
+            int result;
+            if (!this.algorithm.dor)
+            {
+                result = b;
+            }
+            else
+            {
+                b = this.data.OK(a, b);
+                if (!this.data.dor)
+                {
+                    result = b;
+                }
+                else
+                {
+                    b = this.o(a, b);
+                    result = b;
+                }
+            }
+            return result;
+        }
+    }
+
+    internal sealed class ShroudedKeyBag : ShroudedKeyPair
+    {
+    }
+
+    internal sealed class CertBag : Asn1Sequence
+    {
+        internal Asn1OctetString certId = new Asn1OctetString();
+
+        internal Asn1Null certValue = new Asn1Null();
+
+        public CertBag()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.certId.EncodeTo(writer);
+            this.certValue.EncodeTo(writer);
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int b)
+        {
+            b = this.certId.OK(a, b);
+            int result;
+            if (!this.certId.dor)
+            {
+                result = b;
+            }
+            else
+            {
+                b = this.certValue.OK(a, b);
+                if (!this.certValue.dor)
+                {
+                    result = b;
+                }
+                else
+                {
+                    b = this.o(a, b);
+                    result = b;
+                }
+            }
+            return result;
+        }
+    }
+
+    internal sealed class CertBagSet : Asn1Sequence
+    {
+        internal BagTypeOid bagTypeOid = new BagTypeOid();
+
+        internal ExplicitTaggedValue bagValueSet = new ExplicitTaggedValue(160);
+
+        public CertBagSet()
+        {
+            this.n = 48;
+        }
+
+        public override void EncodeTo(Asn1Writer a)
+        {
+            Asn1Writer writer = new Asn1Writer();
+            this.bagTypeOid.EncodeTo(writer);
+            this.bagValueSet.EncodeTo(writer);
+            writer.G(this.n);
+            a.j(writer.vE());
+        }
+
+        protected internal override int DecodeFrom(byte[] a, int e)
+        {
+            e = this.bagTypeOid.OK(a, e);
+            if (!this.bagTypeOid.dor)
+            {
+                return e;
+            }
+            if (this.bagTypeOid.B.Equals("1.2.840.113549.1.9.22.1"))
+            {
+                e = this.bagValueSet.s(a, e, new SecretBag());
+                if (!this.bagValueSet.dor)
+                {
+                    return e;
+                }
+            }
+            e = this.o(a, e);
+            return e;
+        }
+    }
+
+    internal sealed class BagTypeOid : Asn1ObjectIdentifier
+    {
+    }
+
+    internal sealed class SecretBag : Asn1OctetString
+    {
+    }
+}

@@ -1,0 +1,1085 @@
+using System;
+
+namespace RssDataProvider
+{
+    class ConstantsHolder 
+    {
+        private ConstantsHolder()
+        {
+            // Never instantiate this class.
+        }
+    }
+
+    class OAuthContext
+    {
+        private string accessTokenUrl = "";
+        private string requestTokenUrl = "";
+        private string authorizeUrl = "";
+        private string verifier = "";
+        private string version = "1.0";
+        private string user = "";
+        private string password = "";
+        private string scope = "";
+        //consumerkey
+        private string clientId = "";
+        //consumersecret
+        private string clientSecret = "";
+        private string callbackUrl = "";
+        private string token = "";
+        private string tokenSecret = "";
+
+        private ConfigSource settingsSource = null;
+        private bool useJwt = false;
+        private bool signatureEnabled = true;
+
+        private string jwtIssuer = "";
+        private string jwtSubject = "";
+
+        private string jwtAudience = "";
+        private string jwtScope = "";
+
+        private int jwtCertStoreType = 0;
+        private string jwtCertStore = "";
+        private string jwtCertStorePassword = "";
+        private string jwtCertSubject = "";
+        private string jwtSignatureAlgorithm = "";
+        private int jwtValidityTime = 3600;
+
+        private int signMethodCode = 0;
+        private string grantType = "";
+        private byte[] payload = null;
+
+        private string postData = "";
+
+        private ColumnMap parameters = new ColumnMap();
+        private ColumnMap headers = new ColumnMap();
+        private ColumnMap responseParams = new ColumnMap();
+        private ColumnMap extraParams = new ColumnMap();
+        private ColumnMap extraHeaders = new ColumnMap();
+        private ColumnMap additionalParameters = new ColumnMap();
+
+        private string legacyOption = "";
+
+        private string authSuccessMessage = "OAuth Authorization Successful!";
+        private string authFailureMessage = "OAuth Authorization Failed!";
+
+        private string otherOptions = "";
+        private string refreshToken = "";
+
+        private string logFile = "";
+        private string verbosity = "";
+
+        private int expiresIn = -1;
+
+        private string responseBody;
+        private string redirectUri;
+        private string launchBrowserCmd = "";
+        private bool hideRequestFromLogFile = false;
+        private string requestMethod;
+        private string requestPath;
+        private string sessionNote = "";
+        private string customOption = "";
+        private string customHeader = "";
+
+        private int webServerTimeout = 120;
+        private string sslCert = "";
+        private string firewallServer = "";
+        private string firewallType = "";
+
+        private string firewallUser = "";
+        private string firewallPassword = "";
+        private string firewallPort = "";
+        private string proxyAuto = "";
+
+        private string proxyOption = "";
+
+        private string proxySslType = "";
+        private string proxyServer = "";
+
+        private string proxyUser = "";
+        private string proxyPassword = "";
+        private string proxyPort = "";
+        private string recordToFile = "";
+
+        /**************OAuth 2.0**************************/
+        private bool extraLogging = false;
+        private string jwtAssertionType = "assertion";
+
+        public string GetSessionNote()
+        {
+            string result = sessionNote;
+            return result;
+        }
+        public string GetAccessTokenUrl()
+        {
+            string result = accessTokenUrl;
+            return result;
+        }
+        public void SetAccessTokenUrl(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.accessTokenUrl = value;
+        }
+        public string GetRequestTokenUrl()
+        {
+            string result = this.requestTokenUrl;
+            return result;
+        }
+        public void SetRequestTokenUrl(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.requestTokenUrl = value;
+        }
+        public string GetAuthorizeUrl()
+        {
+            string result = this.authorizeUrl;
+            return result;
+        }
+        public void SetAuthorizeUrl(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.authorizeUrl = value;
+        }
+        public string GetVerifier()
+        {
+            string result = this.verifier;
+            return result;
+        }
+        public void SetVerifier(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.verifier = value;
+        }
+
+        public string GetVersion()
+        {
+            string result = this.version;
+            return result;
+        }
+
+        public void SetVersion(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "1.0";
+            }
+            this.version = value;
+        }
+        public void SetUser(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.user = value;
+        }
+        public string GetUser()
+        {
+            string result = this.user;
+            return result;
+        }
+        public void SetPassword(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.password = value;
+        }
+        public string GetPassword()
+        {
+            string result = this.password;
+            return result;
+        }
+        
+        public void SetScope(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.scope = value;
+        }
+        public string GetScope()
+        {
+            string result = this.scope;
+            return result;
+        }
+
+        public string GetClientId()
+        {
+            string result = this.clientId;
+            return result;
+        }
+        public void SetClientId(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.clientId = value;
+        }
+        public string GetClientSecret()
+        {
+            string result = this.clientSecret;
+            return result;
+        }
+        public void SetClientSecret(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.clientSecret = value;
+        }
+
+        public string GetLaunchBrowserCmd()
+        {
+            string result = this.launchBrowserCmd;
+            return result;
+        }
+        public void SetLaunchBrowserCmd(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.launchBrowserCmd = value;
+        }
+        public string GetCallbackUrl()
+        {
+            string result = this.callbackUrl;
+            return result;
+        }
+        public void SetCallbackUrl(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.callbackUrl = value;
+        }
+        public string GetToken()
+        {
+            string result = this.token;
+            return result;
+        }
+        public void SetToken(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.token = value;
+        }
+        public string GetTokenSecret()
+        {
+            string result = this.tokenSecret;
+            return result;
+        }
+        public void SetTokenSecret(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.tokenSecret = value;
+        }
+
+        public int GetSignMethodCode()
+        {
+            int result = this.signMethodCode;
+            return result;
+        }
+        public void SetSignMethod(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            cond1 = StringUtil2.XO(value);
+            if (!cond1)
+            {
+                value = value.ToUpper();
+                cond1 = !value.Equals("HMAC-SHA1");
+                if (!cond1)
+                {
+                    this.signMethodCode = 0;
+                }
+                else
+                {
+                    cond1 = !value.Equals("HMAC-SHA256");
+                    if (!cond1)
+                    {
+                        this.signMethodCode = 3;
+                    }
+                    else
+                    {
+                        cond1 = !value.Equals("RSA-SHA1");
+                        if (!cond1)
+                        {
+                            this.signMethodCode = 1;
+                        }
+                        else
+                        {
+                            cond1 = !value.Equals("PLAINTEXT");
+                            if (!cond1)
+                            {
+                                this.signMethodCode = 2;
+                            }
+                        }
+                    }
+                }
+            }
+        }
+
+        public string GetGrantType()
+        {
+            string result = this.grantType;
+            return result;
+        }
+        public void SetGrantType(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.grantType = value;
+        }
+        public string GetPostData()
+        {
+            string result = this.postData;
+            return result;
+        }
+        public void SetPostData(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.postData = value;
+        }
+        public void SetCustomOption(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.customOption = value;
+        }
+        public void SetCustomHeader(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.customHeader = value;
+        }
+        public ColumnMap GetParameters()
+        {
+            ColumnMap result = this.parameters;
+            return result;
+        }
+        public void SetParameters(ColumnMap value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = new ColumnMap();
+            }
+            this.parameters = value;
+        }
+        public ColumnMap GetHeaders()
+        {
+            ColumnMap result = this.headers;
+            return result;
+        }
+        public ColumnMap GetResponseParams()
+        {
+            ColumnMap result = this.responseParams;
+            return result;
+        }
+        public string GetJwtAssertionType()
+        {
+            string result = this.jwtAssertionType;
+            return result;
+        }
+        public bool IsExtraLogging()
+        {
+            bool result = this.extraLogging;
+            return result;
+        }
+
+        public ColumnMap GetAdditionalParameters()
+        {
+            ColumnMap result = this.additionalParameters;
+            return result;
+        }
+        public string GetLegacyOption()
+        {
+            string result = this.legacyOption;
+            return result;
+        }
+        public void SetLegacyOption(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.legacyOption = value;
+        }
+        public bool IsOAuthUseJwt()
+        {
+            bool result = this.useJwt;
+            return result;
+        }
+        public void SetUseJwt(bool value)
+        {
+            this.useJwt = value;
+        }
+
+        public string GetJwtIssuer()
+        {
+            string result = this.jwtIssuer;
+            return result;
+        }
+        public void SetJwtIssuer(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtIssuer = value;
+        }
+        public string GetJwtSubject()
+        {
+            string result = this.jwtSubject;
+            return result;
+        }
+        public void SetJwtSubject(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtSubject = value;
+        }
+        public ColumnMap GetExtraParams()
+        {
+            ColumnMap result = this.extraParams;
+            return result;
+        }
+        public ColumnMap GetExtraHeaders()
+        {
+            ColumnMap result = this.extraHeaders;
+            return result;
+        }
+        public string GetJwtAudience()
+        {
+            string result = this.jwtAudience;
+            return result;
+        }
+        public void SetJwtAudience(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtAudience = value;
+        }
+
+        public string GetJwtScope()
+        {
+            string result = this.jwtScope;
+            return result;
+        }
+        public void SetJwtScope(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtScope = value;
+        }
+        public string GetJwtSignatureAlgorithm()
+        {
+            string result = this.jwtSignatureAlgorithm;
+            return result;
+        }
+        public void SetJwtSignatureAlgorithm(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            value = value.ToUpper();
+            cond1 = !value.Equals("RSA-SHA256");
+            if (!cond1)
+            {
+                this.jwtSignatureAlgorithm = "RS256";
+            }
+            else
+            {
+                this.jwtSignatureAlgorithm = value;
+            }
+        }
+        public int GetJwtValidityTime()
+        {
+            int result = this.jwtValidityTime;
+            return result;
+        }
+        public void SetJwtValidityTime(int expTime)
+        {
+            this.jwtValidityTime = expTime;
+        }
+        public string GetJwtCertStore()
+        {
+            string result = this.jwtCertStore;
+            return result;
+        }
+        public void SetJwtCertStore(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtCertStore = value;
+        }
+        public int GetJwtCertStoreType()
+        {
+            int result = this.jwtCertStoreType;
+            return result;
+        }
+        public void SetJwtCertStoreType(int value)
+        {
+            this.jwtCertStoreType = value;
+        }
+        public void SetJwtCertStoreTypeByName(string value)
+        {
+            int val = StringUtil2.Je(value);
+            bool cond1 = (value == null);
+            if (!cond1)
+            {
+                cond1 = (val == -1);
+                if (cond1)
+                {
+                    throw OAuthMessages.CreateOAuthException("OAuthContextException", "The OAuthJWTCertType value '" + value + "' is invalid.", new object[0]);
+                }
+                SetJwtCertStoreType(val);
+            }
+        }
+        public string GetJwtCertStorePassword()
+        {
+            string result = this.jwtCertStorePassword;
+            return result;
+        }
+        public void SetJwtCertStorePassword(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtCertStorePassword = value;
+        }
+        public string GetJwtCertSubject()
+        {
+            string result = this.jwtCertSubject;
+            return result;
+        }
+        public void SetJwtCertSubject(string value)
+        {
+            bool cond1 = (value == null);
+            if (cond1)
+            {
+                value = "";
+            }
+            this.jwtCertSubject = value;
+        }
+        public string GetAuthSuccessMessage()
+        {
+            string result = this.authSuccessMessage;
+            return result;
+        }
+        public string GetAuthFailureMessage()
+        {
+            string result = this.authFailureMessage;
+            return result;
+        }
+        public string GetOtherOptions()
+        {
+            string result = this.otherOptions;
+            return result;
+        }
+        public void SetOtherOptions(string value)
+        {
+            this.otherOptions = value;
+        }
+        public string GetRefreshToken()
+        {
+            string result = this.refreshToken;
+            return result;
+        }
+        public void SetRefreshToken(string value)
+        {
+            this.refreshToken = value;
+        }
+        public void SetExpiresIn(int value)
+        {
+            this.expiresIn = value;
+        }
+
+        public string GetLogFile()
+        {
+            string result = this.logFile;
+            return result;
+        }
+        public void SetLogFile(string value)
+        {
+            this.logFile = value;
+        }
+        public string GetVerbosity()
+        {
+            string result = this.verbosity;
+            return result;
+        }
+        public void SetVerbosity(string value)
+        {
+            this.verbosity = value;
+        }
+        public bool IsHideRequestFromLogFile()
+        {
+            bool result = this.hideRequestFromLogFile;
+            return result;
+        }
+        public void SetHideRequestFromLogFile(bool value)
+        {
+            this.hideRequestFromLogFile = value;
+        }
+        public int GetWebServerTimeout()
+        {
+            int result = this.webServerTimeout;
+            return result;
+        }
+        public void SetWebServerTimeout(int value)
+        {
+            this.webServerTimeout = value;
+        }
+        public string GetSslCert()
+        {
+            string result = this.sslCert;
+            return result;
+        }
+        public void SetSslCert(string value)
+        {
+            this.sslCert = value;
+        }
+        public string GetFirewallServer()
+        {
+            string result = this.firewallServer;
+            return result;
+        }
+        public void SetFirewallServer(string value)
+        {
+            this.firewallServer = value;
+        }
+        public string GetFirewallType()
+        {
+            string result = this.firewallType;
+            return result;
+        }
+        public void SetFirewallType(string value)
+        {
+            this.firewallType = value;
+        }
+        public string GetFirewallUser()
+        {
+            string result = this.firewallUser;
+            return result;
+        }
+        public void SetFirewallUser(string value)
+        {
+            this.firewallUser = value;
+        }
+        public string GetFirewallPassword()
+        {
+            string result = this.firewallPassword;
+            return result;
+        }
+        public void SetFirewallPassword(string value)
+        {
+            this.firewallPassword = value;
+        }
+        public string GetFirewallPort()
+        {
+            string result = this.firewallPort;
+            return result;
+        }
+        public void SetFirewallPort(string value)
+        {
+            this.firewallPort = value;
+        }
+        public string GetProxyAuto()
+        {
+            string result = this.proxyAuto;
+            return result;
+        }
+        public void SetProxyAuto(string value)
+        {
+            this.proxyAuto = value;
+        }
+        public string GetProxyOption()
+        {
+            string result = this.proxyOption;
+            return result;
+        }
+        public void SetProxyOption(string value)
+        {
+            this.proxyOption = value;
+        }
+        public string GetProxySslType()
+        {
+            string result = this.proxySslType;
+            return result;
+        }
+        public void SetProxySslType(string value)
+        {
+            this.proxySslType = value;
+        }
+        public string GetProxyServer()
+        {
+            string result = this.proxyServer;
+            return result;
+        }
+        public void SetProxyServer(string value)
+        {
+            this.proxyServer = value;
+        }
+        public string GetProxyUser()
+        {
+            string result = this.proxyUser;
+            return result;
+        }
+        public void SetProxyUser(string value)
+        {
+            this.proxyUser = value;
+        }
+        public string GetProxyPassword()
+        {
+            string result = this.proxyPassword;
+            return result;
+        }
+        public void SetProxyPassword(string value)
+        {
+            this.proxyPassword = value;
+        }
+        public string GetProxyPort()
+        {
+            string result = this.proxyPort;
+            return result;
+        }
+        public void SetProxyPort(string value)
+        {
+            this.proxyPort = value;
+        }
+        public string GetRecordToFile()
+        {
+            string result = this.recordToFile;
+            return result;
+        }
+        public void SetRecordToFile(string value)
+        {
+            this.recordToFile = value;
+        }
+
+        public static OAuthContext CreateFromSettings(ConfigSource configuration)
+        {
+            OAuthContext oAuthContext = new OAuthContext();
+            oAuthContext.SetAccessTokenUrl(configuration.vI("access_token_url"));
+            oAuthContext.SetVerifier(configuration.vI("verifier"));
+            oAuthContext.SetVersion(configuration.vI("version"));
+            oAuthContext.SetUser(configuration.vI("user"));
+            oAuthContext.SetPassword(configuration.vI("password"));
+            oAuthContext.SetScope(configuration.vI("scope"));
+            oAuthContext.SetClientId(configuration.vI("client_id"));
+            oAuthContext.SetClientSecret(configuration.vI("client_secret"));
+            oAuthContext.SetLaunchBrowserCmd(configuration.vI("launch_browser_cmd"));
+            oAuthContext.SetCallbackUrl(configuration.vI("callback_url"));
+            oAuthContext.SetToken(configuration.vI("token"));
+            oAuthContext.SetTokenSecret(configuration.vI("token_secret"));
+            oAuthContext.SetSignMethod(configuration.vI("sign_method"));
+            oAuthContext.SetGrantType(configuration.vI("grant_type"));
+            oAuthContext.SetPostData(configuration.vI("post_data"));
+            oAuthContext.SetParameters(StringUtil2.wO(configuration.vU(), "param:*"));
+            {
+                if (!StringUtil2.XO(configuration.vI("state")))
+                {
+                    oAuthContext.GetParameters().Q("state", configuration.vI("state"));
+                }
+            }
+            oAuthContext.SetAuthorizeUrl(configuration.vI("authorize_url"));
+            oAuthContext.SetRequestTokenUrl(configuration.vI("request_token_url"));
+
+            oAuthContext.SetOtherOptions(configuration.vI("other_options"));
+            oAuthContext.SetRefreshToken(configuration.vI("refresh_token"));
+
+            oAuthContext.SetLogFile(configuration.vI("logfile"));
+            oAuthContext.SetVerbosity(configuration.vI("verbosity"));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.vI("hiderequestfromlogfile"), false));
+
+            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.vI("oauth_use_jwt"), false));
+            oAuthContext.SetJwtIssuer(configuration.vI("jwt_issuer"));
+            oAuthContext.SetJwtSubject(configuration.vI("jwt_subject"));
+            oAuthContext.SetJwtAudience(configuration.vI("jwt_audience"));
+            oAuthContext.SetJwtScope(configuration.vI("jwt_scope"));
+            oAuthContext.SetJwtSignatureAlgorithm(configuration.vI("jwt_signature_algorithm"));
+
+            oAuthContext.SetJwtCertStoreTypeByName(configuration.vI("jwt_cert_store_type"));
+            oAuthContext.SetJwtCertStore(configuration.vI("jwt_cert_store"));
+            oAuthContext.SetJwtCertStorePassword(configuration.vI("jwt_cert_store_password"));
+            oAuthContext.SetJwtCertSubject(configuration.vI("jwt_cert_subject"));
+            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.vI("jwt_validity_time"), 3600));
+
+            oAuthContext.SetWebServerTimeout(StringUtil2.Cv(configuration.vI("webservertimeout"), 120));
+
+            oAuthContext.SetSslCert(configuration.vI("SSLCert"));
+        
+            oAuthContext.SetFirewallServer(configuration.vI("firewall_server"));
+            oAuthContext.SetFirewallType(configuration.vI("firewall_type"));
+            oAuthContext.SetFirewallUser(configuration.vI("firewall_user"));
+            oAuthContext.SetFirewallPassword(configuration.vI("firewall_password"));
+            oAuthContext.SetFirewallPort(configuration.vI("firewall_port"));
+
+            oAuthContext.SetProxyAuto(configuration.vI("proxy_auto"));
+            oAuthContext.SetProxyOption(configuration.vI("proxy_exceptions"));
+            oAuthContext.SetProxySslType(configuration.vI("proxy_ssltype"));
+            oAuthContext.SetProxyServer(configuration.vI("proxy_server"));
+            oAuthContext.SetProxyUser(configuration.vI("proxy_user"));
+            oAuthContext.SetProxyPassword(configuration.vI("proxy_password"));
+            oAuthContext.SetProxyPort(configuration.vI("proxy_port"));
+
+            oAuthContext.SetRecordToFile(configuration.vI("recordtofile"));
+
+            oAuthContext.SetSettingsSource(configuration);
+
+            return oAuthContext;
+        }
+
+        public static OAuthContext CreateFromConfig(ConfigReader configuration)
+        {
+            OAuthContext oAuthContext = new OAuthContext();
+
+            oAuthContext.SetAccessTokenUrl(configuration.CC("access_token_url"));
+            oAuthContext.SetVerifier(configuration.CC("verifier"));
+            oAuthContext.SetVersion(configuration.CC("version"));
+            oAuthContext.SetUser(configuration.CC("user"));
+            oAuthContext.SetPassword(configuration.CC("password"));
+            oAuthContext.SetScope(configuration.CC("scope"));
+            oAuthContext.SetClientId(configuration.CC("client_id"));
+            oAuthContext.SetClientSecret(configuration.CC("client_secret"));
+            oAuthContext.SetLaunchBrowserCmd(configuration.CC("launch_browser_cmd"));
+            oAuthContext.SetCallbackUrl(configuration.CC("callback_url"));
+            oAuthContext.SetToken(configuration.CC("token"));
+            oAuthContext.SetTokenSecret(configuration.CC("token_secret"));
+            oAuthContext.SetSignMethod(configuration.CC("sign_method"));
+            oAuthContext.SetGrantType(configuration.CC("grant_type"));
+            oAuthContext.SetPostData(configuration.CC("post_data"));
+            oAuthContext.SetParameters(StringUtil2.wO(configuration, "param:*"));
+            {
+                if (!StringUtil2.XO(configuration.CC("state")))
+                {
+                    oAuthContext.GetParameters().Q("state", configuration.CC("state"));
+                }
+            }
+            oAuthContext.SetAuthorizeUrl(configuration.CC("authorize_url"));
+            oAuthContext.SetRequestTokenUrl(configuration.CC("request_token_url"));
+
+            oAuthContext.SetOtherOptions(configuration.CC("other_options"));
+            oAuthContext.SetRefreshToken(configuration.CC("refresh_token"));
+
+            oAuthContext.SetLogFile(configuration.CC("logfile"));
+            oAuthContext.SetVerbosity(configuration.CC("verbosity"));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.CC("hiderequestfromlogfile"), false));
+
+            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.CC("oauth_use_jwt"), false));
+            oAuthContext.SetJwtIssuer(configuration.CC("jwt_issuer"));
+            oAuthContext.SetJwtSubject(configuration.CC("jwt_subject"));
+            oAuthContext.SetJwtAudience(configuration.CC("jwt_audience"));
+            oAuthContext.SetJwtScope(configuration.CC("jwt_scope"));
+            oAuthContext.SetJwtSignatureAlgorithm(configuration.CC("jwt_signature_algorithm"));
+
+            oAuthContext.SetJwtCertStoreType(StringUtil2.Cv(configuration.CC("jwt_cert_store_type"), 0));
+            oAuthContext.SetJwtCertStore(configuration.CC("jwt_cert_store"));
+            oAuthContext.SetJwtCertStorePassword(configuration.CC("jwt_cert_store_password"));
+            oAuthContext.SetJwtCertSubject(configuration.CC("jwt_cert_subject"));
+            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.CC("jwt_validity_time"), 3600));
+
+            oAuthContext.SetSslCert(configuration.CC("SSLCert"));
+
+            oAuthContext.SetFirewallServer(configuration.CC("firewall_server"));
+            oAuthContext.SetFirewallType(configuration.CC("firewall_type"));
+            oAuthContext.SetFirewallUser(configuration.CC("firewall_user"));
+            oAuthContext.SetFirewallPassword(configuration.CC("firewall_password"));
+            oAuthContext.SetFirewallPort(configuration.CC("firewall_port"));
+
+            oAuthContext.SetProxyAuto(configuration.CC("proxy_auto"));
+            oAuthContext.SetProxyOption(configuration.CC("proxy_exceptions"));
+            oAuthContext.SetProxySslType(configuration.CC("proxy_ssltype"));
+            oAuthContext.SetProxyServer(configuration.CC("proxy_server"));
+            oAuthContext.SetProxyUser(configuration.CC("proxy_user"));
+            oAuthContext.SetProxyPassword(configuration.CC("proxy_password"));
+            oAuthContext.SetProxyPort(configuration.CC("proxy_port"));
+
+            oAuthContext.SetRecordToFile(configuration.CC("recordtofile"));
+
+            return oAuthContext;
+        }
+
+
+        public byte[] GetPayload()
+        {
+            byte[] result = this.payload;
+            return result;
+        }
+        public string GetResponseBody()
+        {
+            string result = this.responseBody;
+            return result;
+        }
+        public string GetRedirectUri()
+        {
+            string result = this.redirectUri;
+            return result;
+        }
+        public string GetRequestMethod()
+        {
+            string result = this.requestMethod;
+            return result;
+        }
+        public string GetRequestPath()
+        {
+            string result = this.requestPath;
+            return result;
+        }
+        public ConfigSource GetSettingsSource()
+        {
+            ConfigSource result = this.settingsSource;
+            return result;
+        }
+        public void SetSettingsSource(ConfigSource cfg)
+        {
+            this.settingsSource = cfg;
+        }
+        public bool IsSignatureEnabled()
+        {
+            bool result = this.signatureEnabled;
+            return result;
+        }
+    }
+
+    class OAuthMessages : LocalizedBase
+    {
+        public static OAuthMessages Instance = new OAuthMessages();
+
+        //Language resource
+        private TypeMap<string, string> translations = null;
+
+        protected internal OAuthMessages()
+        {
+            this.translations = new TypeMap<string, string>();
+            {
+                this.translations.b("Timeout. Please try again.", "タイムアウトしました。再度試してください。");
+                this.translations.b("The verifier property must be set before calling this method.", "このメソッドを呼び出す前にVerifierプロパティを設定する必要があります。");
+                this.translations.b("Unknown signature method.", "不明な署名方法。");
+                this.translations.b("Cryptographic packages not available, unable to compute HMAC.", "暗号パッケージは利用不可能です。HMACを計算できません。。");
+                this.translations.b("oauth signature must be specified.", "oauth_signatureを指定する必要があります。");
+                this.translations.b("Unable to set the oauth signature.", "oauth_signatureを設定できません。");
+                this.translations.b("No access token URL specified.", "アクセストークンURLは指定されていません。");
+                this.translations.b("No client Id specified in ClientId property.", "ClientIdプロパティにクライアントIDは指定されていません。");
+                this.translations.b("No client secret specified in ClientSecret property.", "ClientSecretプロパティにクライアントコードは指定されていません。");
+                this.translations.b("Invalid authorization grant type.", "無効な承認許可タイプ。");
+                this.translations.b("RefreshToken is required to refresh the access token.", "アクセストークンを更新するにはRefreshTokenが必要です。");
+                this.translations.b("No request token URL specified.", "リクエストトークンURLは指定されていません。");
+                this.translations.b("No authorization URL specified.", "承認URLは指定されていません。");
+                this.translations.b("No token specified in Token property.", "Tokenプロパティにトークンは指定されていません。");
+                this.translations.b("Invalid URL.", "無効なURL。");
+                this.translations.b("Invalid CallbackURL '{0}'. Protocol scheme must be specified.", "無効なCallbackURL '{0}'。プロトコルスキームを指定する必要があります。");
+                this.translations.b("Unknown JWT signature algorithm.", "不明なJWT署名アルゴリズム。");
+                this.translations.b("The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.", "OAuth JWT Issuer、OAuth JWT Scope、OAuth JWT Audienceプロパティを指定する必要があります。");
+                this.translations.b("The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.", "OAuth JWT Store Path、OAuth JWT Store Password、OAuth JWT Scopeプロパティを指定する必要があります。");
+
+                this.translations.b("Invalid URL.", "無効なURL。");
+                this.translations.b("The RSA-SHA1 oauth signature must be specified.", "RSA-SHA1 oauth_signatureを指定する必要があります。");
+                this.translations.b("Unable to set the oauth signature.", "OAuth署名を設定できません。");
+                this.translations.b("No AuthorizationCode specified.", "No AuthorizationCode specified.");
+            }
+        }
+
+        public string Localize(string language, string message)
+        {
+            string text = message;
+            bool cond1 = language.Equals(ExceptionFactory.arz);
+            if (cond1)
+            {
+                string sVal = this.translations.h(message);
+                cond1 = StringUtil2.XO(sVal);
+                if (!cond1)
+                {
+                    text = sVal;
+                }
+            }
+            string result = text;
+            return result;
+        }
+
+        public static string FormatMessage(string message, params object[] args)
+        {
+            string result = ExceptionFactory.h(OAuthMessages.Instance, message, args);
+            return result;
+        }
+
+        public static CacheException CreateOAuthException(string code, string message, params object[] args)
+        {
+            CacheException result = ExceptionFactory.u(OAuthMessages.Instance, code, message, args);
+            return result;
+        }
+    }
+}

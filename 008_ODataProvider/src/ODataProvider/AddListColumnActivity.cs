@@ -1,0 +1,72 @@
+using System;
+namespace ODataProvider {
+/// <summary>
+/// Adds a single column to a list, described by one row of column attributes.
+/// </summary>
+internal class AddListColumnActivity : ConnectionCommandBase, IJsonBulkWriter{
+CommandArguments context=null;
+public void Execute(CommandArguments args) {
+context=args;
+IOptionWriterGc writer=new IOptionWriterGc(this);
+SharePointConnectionBuilder.WriteOptionsGc(args,writer);
+var listName=args.DL("list");
+var columnName=args.DL("ColumnName");
+writer.Y();
+// The new column row is the last one, so its index is the count minus one.
+int row=writer.V()-1;
+writer.h(row, columnName);
+// With no DisplayName given, the internal column name is also used as the display name.
+writer.V(row, StringHelper.GD(args.DL("DisplayName"))?columnName:args.DL("DisplayName"));
+if(!StringHelper.GD(args.DL("DefaultValue")))writer.Y(row, args.DL("DefaultValue"));
+if(!StringHelper.GD(args.DL("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.DL("ColumnType")));
+if(!StringHelper.GD(args.DL("MaxLength"))) {
+// A MaxLength that cannot be parsed falls back to 2000.
+var maxLength=StringHelper.ss(args.DL("MaxLength"),2000);
+writer.q(row,maxLength);
+}
+if(!StringHelper.GD(args.DL("PrimaryKey"))) {
+var primaryKey=StringHelper.sh(args.DL("PrimaryKey"),false);
+writer.u(row,primaryKey);
+}
+if(!StringHelper.GD(args.DL("ReadOnly"))) {
+var readOnly=StringHelper.sh(args.DL("ReadOnly"),false);
+writer.W(row,readOnly);
+}
+if(!StringHelper.GD(args.DL("Required"))) {
+var required=StringHelper.sh(args.DL("Required"),false);
+writer.G(row,required);
+}
+// Settings are applied to the row before the write, because the write sends the row as it stands.
+writer.nE(row,0);
+writer.Gs(listName);
+args.LD("Result","Success");
+args.Qy();
+}
+public string GetDescription() {
+string info=
+null;
+return info;
+}
+public void WriteRowBulk(string first, string second, string third, bool flag, string fourth) {
+}
+public void WriteRowSet(string first, string second, string third, string fourth, string fifth){
+}
+public void WriteRowCounted(string first, string second, string third, string fourth, int count) {
+}
+public void WriteNumberedBulk(int index, string text) {
+}
+public void WriteBulk(string name, int start, int length, string first, string second, string third, string fourth, int count, string fifth) {
+}
+public void WriteBulkFlagged(byte[] data, string first, string second, string third, bool[] accepted) {
+try {
+accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+}catch(System.Exception) {
+}
+}
+public void WriteBulkLabel(string text) {
+}
+public void WriteBulkPair(string first, string second) {
+}
+public void WriteBulkQuad(string first, string second, string third, string fourth) {
+}}
+}

@@ -1,0 +1,69 @@
+using System;
+namespace ODataProvider {
+/// <summary>
+/// Checks in a document in a library, optionally uploading a local file as the new version first.
+/// </summary>
+internal class CheckInDocumentActivity : ConnectionCommandBase, IJsonFieldWriter{
+private CommandArguments context=null;
+public void Execute(CommandArguments args) {
+context=args;
+DocumentBatch batch=new DocumentBatch(this);
+SharePointConnectionBuilder.WriteBaseOptions(args,batch);
+if(StringHelper.b()){
+StringHelper.UL(args,null);
+batch.JP("UsePlatformHTTPClient=true");
+}
+var comment=args.DL("comment");
+var localFile=args.DL("localFile");
+// The site URL, library and remote file name are combined into one location whose parts are passed
+// to the calls below.
+var location=SharePointConnectionBuilder.CreateItemLocation(args.DL("siteURL"),args.DL("library"),args.DL("remotefile"));
+try {
+// A local file is uploaded only when a path is given; without one, just the check-in is sent.
+if(!StringHelper.GD(localFile))batch.N(localFile);
+batch.Js(location.q);
+batch.s(location.I);
+// The check-in comes last, after the file and location are set, and carries the comment.
+batch.P(location.a,comment);
+args.LD("result","true");
+args.Lv("Successfully added the document to document library "+args.DL("library"),null);
+}catch(System.Exception ex) {
+// Errors are wrapped in a ClientException without diagnostics logging.
+throw new ClientException(ex);
+}
+}
+public string GetDescription() {
+return "<mirorel:info description='Check in a document in the specified document library.' >"
++DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++SharePointConnectionBuilder.FullInputsSchema
++SharePointConnectionBuilder.LibraryInputSchema
++"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=localfile      desc='The version of the file you are checking in.'/><input name=comment        desc='The comment of the check in file.' default=''/><input name=remotefile     desc='The name of the file to check in.' req='true'/><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+}
+public void WriteOpen(int index, string text) {
+}
+public void WriteClose(int index, string text) {
+}
+public void WriteField(string first, string second, string third, string fourth, string fifth, string sixth, string seventh, bool flag) {
+}
+public void WriteQuery(string first, string second, string third, long number, string fourth, string fifth) {
+}
+public void SetIndent(int indent) {
+}
+public void WriteNamed(int index, string text) {
+}
+/// <summary>
+/// A checking error is swallowed, so the accept flag keeps its incoming value.
+/// </summary>
+public void WriteFlagged(byte[]data,string first,string second,string third,bool[]accepted){
+try {
+accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+}catch(System.Exception) {
+}
+}
+public void WriteLabel(string text) {
+}
+public void WriteLevel(int level) {
+}
+public void WriteSized(int index,long size,int count,byte[]data){
+}
+}}

@@ -1,0 +1,17 @@
+using EvdeFen.Sql;
+
+namespace ODataProvider{
+	internal class CountFormulaAwareEvaluator : QueryCapabilityEvaluator
+	{
+		protected internal override bool ValidateColumn(SqlColumn b)
+		{
+			bool isCountFormula = b is SqlFormulaColumn && StringHelper.sN("count", b.GetColumnName());
+			if (isCountFormula)
+			{
+				return false;
+			}
+
+			return base.ValidateColumn(b);
+		}
+	}
+}

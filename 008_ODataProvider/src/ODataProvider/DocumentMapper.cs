@@ -1,0 +1,953 @@
+using System;
+namespace ODataProvider {
+internal class DocumentMapper {
+protected internal CommandArguments DataSource;
+protected internal object Reader;
+/// <summary>
+/// Builds a readable message from a JSON or XML error body. Message paths in p are appended in
+/// order with duplicates dropped, code paths in q are prefixed as "[code] ", and the first rule in
+/// v whose path value matches (CONTAINS or exact) causes a FilterRule to be thrown instead of
+/// returning.
+/// </summary>
+public static string BuildErrorMessage(string d, string g, string k, string n, ItemCollection<string> p, ItemCollection<string> q, ItemCollection<FilterRule> v){
+string x = k;
+CamlStringBuilder aa = new CamlStringBuilder();
+FilterRule ab = null;
+ItemCollection<string> ac = new ItemCollection<string>();
+bool ar;
+try {
+// An empty body or null content type skips parsing, so the default message n is returned.
+ar = StringHelper.GD(d) || g == null;
+if(!ar){
+	// The content type is lowercased so that "JSON" and "xml" match in any case.
+	g = g.ToLower();
+	ar = g.IndexOf("json") > -1;
+	if(ar){
+		ContentCursor ad = new ContentCursor();
+		ad.n(d);
+		ar = v != null;
+		if(ar){
+			for(int ae = 0; ae < v.r(); ae++){
+				FilterRule af = v.K(ae);
+				ar = ad.R(af.W());
+				if(ar){
+					ad.Y(af.W());
+					string ag = StringHelper.sL(ad.x(), true);
+					ar = StringHelper.sN(af.O(), "CONTAINS");
+					if(ar){
+						ar = ag.Contains(af.F());
+						if(ar){
+							ab = af;
+							break;
+						}
+					}
+					else{
+						ar = ag.Equals(af.F());
+						if(ar){
+							ab = af;
+							break;
+						}
+					}
+				}
+			}
+		}
+		ar = q != null;
+		if(ar){
+			foreach ( string ah in q ){
+				ar = ad.R(ah);
+				if(ar){
+					ad.Y(ah);
+					string ag = ad.b() == Cqt.Hm ? null : StringHelper.sL(ad.x(), true);
+					ar = StringHelper.GD(ag);
+					if(!ar){
+						ar = aa.X() > 0;
+						if(ar){
+							// Each later code is inserted at the front, so the last code found
+							// ends up first in the message.
+							aa.AS(0, "[" + ag + "] ");
+						}
+						else{
+							aa.vQ("[" + ag + "] ");
+						}
+						x = ag;
+					}
+				}
+			}
+		}
+		ar = p != null;
+		if(ar){
+			foreach ( string aj in p ){
+				ar = ad.R(aj);
+				if(ar){
+					ad.Y(aj);
+					string ag = StringHelper.sL(ad.x(), true);
+					ar = StringHelper.GD(ag) || ac.Contains(ag);
+					if(!ar){
+						// Each message ends with a period and a space, so "Denied" becomes
+						// "Denied. " and "Denied." becomes "Denied. ".
+						aa.vQ(ag + (ag.EndsWith(".") ? " " : ". "));
+						ac.Add(ag);
+					}
+				}
+			}
+		}
+	}
+	else{
+		ar = g.IndexOf("xml") > -1;
+		if(ar){
+			MetadataReader ak = new MetadataReader();
+			ak.SetValue(d);
+			ar = q != null;
+			if(ar){
+				ar = v != null;
+				if(ar){
+					for(int ae = 0; ae < v.r(); ae++){
+						FilterRule af = v.K(ae);
+						ar = ak.CheckValue(af.W());
+						if(ar){
+							ak.SetStringValue(af.W());
+							string ag = StringHelper.sL(ak.GetStringJq(), true);
+							ar = StringHelper.sN(af.O(), "CONTAINS");
+							if(ar){
+								ar = ag.Contains(af.F());
+								if(ar){
+									ab = af;
+									break;
+								}
+							}
+							else{
+								ar = ag.Equals(af.F());
+								if(ar){
+									ab = af;
+									break;
+								}
+							}
+						}
+					}
+				}
+				ar = q != null;
+				if(ar){
+					foreach ( string ah in q ){
+						string al = ah;
+						string am = null;
+						// A path such as "error/code@type" reads attribute "type" of "error/code".
+						// A trailing '@' is treated as part of the path.
+						ar = ah.IndexOf('@') > -1 && ah.IndexOf('@') < ah.Length - 1;
+						if(ar){
+							al = TextHelper.a(ah, 0, ah.IndexOf('@'));
+							am = TextHelper.a(ah, ah.IndexOf('@') + 1);
+						}
+						ar = ak.CheckValue(al);
+						if(ar){
+							ak.SetStringValue(al);
+							string ag = "";
+							ar = am != null;
+							if(ar){
+								ag = StringHelper.bE(ak.ParseValue(am));
+							}
+							else{
+								ag = StringHelper.bE(ak.GetStringJq());
+							}
+							ar = StringHelper.GD(ag);
+							if(!ar){
+								ar = aa.X() > 0;
+								if(ar){
+									aa.AS(0, "[" + ag + "] ");
+								}
+								else{
+									aa.vQ("[" + ag + "] ");
+								}
+								x = ag;
+							}
+						}
+					}
+				}
+			}
+			ar = p != null;
+			if(ar){
+				foreach ( string aj in p ){
+					ar = ak.CheckValue(aj);
+					if(ar){
+						string al = aj;
+						string am = null;
+						ar = aj.IndexOf('@') > -1 && aj.IndexOf('@') < aj.Length - 1;
+						if(ar){
+							al = TextHelper.a(aj, 0, aj.IndexOf('@'));
+							am = TextHelper.a(aj, aj.IndexOf('@') + 1);
+						}
+						ar = ak.CheckValue(al);
+						if(ar){
+							ak.SetStringValue(al);
+							string ag = "";
+							ar = am != null;
+							if(ar){
+								ag = StringHelper.bE(ak.ParseValue(am));
+							}
+							else{
+								ag = StringHelper.bE(ak.GetStringJq());
+							}
+							ar = StringHelper.GD(ag) || ac.Contains(ag);
+							if(!ar){
+								aa.vQ(ag + (ag.EndsWith(".") ? " " : ". "));
+								ac.Add(ag);
+							}
+						}
+					}
+				}
+			}
+		}
+	}
+}
+}
+catch (System.Exception) 
+{
+}
+// Parse failures are swallowed above, so whatever text was gathered before the failure is used, or
+// n if nothing was.
+string ao = n;
+ar = aa.X() > 0;
+if(ar){
+	ao = aa.ToString();
+}
+ar = ab != null;
+if(ar){
+	// x holds the last code found, or k if there was none, and becomes the error's code.
+	FilterRule ap = new FilterRule(x, ao);
+	ap.O(ab);
+	throw ap;
+}
+string aq = ao;
+return aq;
+}
+private string[] attributeNames = null;
+protected internal DocumentMapper() {
+}
+/// <summary>
+/// The reader caches content so repeated MoveTo calls can revisit nodes. The "attr#" keys fix which
+/// attributes become columns.
+/// </summary>
+public DocumentMapper(CommandArguments d, string g){
+	DataSource = d;
+	Reader = new MetadataReader();
+	((MetadataReader)Reader).SetFlag(true);
+	((MetadataReader)Reader).ConvertValue("CacheContent=true");
+	((MetadataReader)Reader).SetValue(g);
+	MoveTo("//");
+	bool k = DataSource != null;
+	if(k){
+		this.attributeNames = DataSource.Qt().Do("attr#");
+	}
+}
+/// <summary>
+/// Expands each path in d by one segment g. An indexed segment is appended as given. A plain
+/// segment yields one "[n]" path per matching child, so "/a" with two "b" children gives "/a/b[1]"
+/// and "/a/b[2]".
+/// </summary>
+private EventQueue ExpandPaths(EventQueue d, string g){
+	bool ag = !g.Equals("");
+	if(!ag){
+		EventQueue af = d;
+		return af;
+	}
+	bool k = false;
+	for(int n = 0; n < d.F(); n++){
+		string p = (string)d.vJ(n);
+		MoveTo(p);
+		int q = GetLength();
+		for(int v = 0; v < q; v++){
+			string x = GetLocalNameAt(v);
+			string aa = GetNamespaceAt(v);
+			string ab = GetPrefixAt(v);
+			ag = StringHelper.GD(x) || !StringHelper.GD(aa);
+			if(!ag){
+				// Children with a local name but no namespace get a synthetic namespace so that
+				// their prefixed names can be matched.
+				SetConfig("CustomNamespace=" + x + ":" + customNamespaceBase + x);
+			}
+			ag = !ab.Equals(g);
+			if(!ag){
+				k = true;
+			}
+		}
+	}
+	EventQueue ac = new EventQueue();
+	ag = !IsIndexedSegment(g);
+	if(!ag){
+		for(int n = 0; n < d.F(); n++){
+			string p = (string)d.vJ(n);
+			ac.Add(p + (p.EndsWith("/") ? "" : "/") + g);
+		}
+	}
+	else{
+		for(int n = 0; n < d.F(); n++){
+			string p = (string)d.vJ(n);
+			ag = p.Equals("/");
+			// At the root the segment is returned directly, which also discards any further input
+			// paths.
+			if(ag){
+				p = p + g + "/";
+				ac.Add(p);
+				EventQueue af = ac;
+				return af;
+			}
+			MoveTo(p);
+			int q = GetLength();
+			int ad = 0;
+			for(int v = 0; v < q; v++){
+				string ab = GetPrefixAt(v);
+				string x = GetLocalNameAt(v);
+				string aa = GetNamespaceAt(v);
+				ag = k || StringHelper.GD(x) || !aa.Equals(customNamespaceBase + x);
+				if(!ag){
+					ab = TextHelper.a(ab, ab.IndexOf(':') + 1);
+				}
+				ag = !ab.Equals(g);
+				if(!ag){
+					ad++;
+					string ae = p + (p.EndsWith("/") ? "" : "/") + g + "[" + ad + "]";
+					ac.Add(ae);
+				}
+			}
+		}
+	}
+	EventQueue result = ac;
+	return result;
+}
+/// <summary>
+/// Splits d on "/" and expands from "/" one segment at a time, turning a pattern into concrete
+/// indexed paths.
+/// </summary>
+private EventQueue ResolvePaths(string d){
+	string[] g = TextHelper.G(d, "/");
+	EventQueue k = new EventQueue();
+	k.Add("/");
+	for(int n = 0; n < g.Length; n++){
+		k = ExpandPaths(k, g[n]);
+	}
+	EventQueue p = k;
+	return p;
+}
+/// <summary>
+/// Lists the child paths of d, numbering repeated names per parent, for example "x[1]" and "x[2]".
+/// An empty g accepts every child. For "/" only the current text is returned.
+/// </summary>
+public EventQueue ResolveChildPaths(string d, string g){
+	NameValueStore k = new NameValueStore();
+	EventQueue n = new EventQueue();
+	string p = d;
+	bool aj = !d.Equals("/");
+	if(!aj){
+		MoveTo(d);
+		n.Add(GetCurrentText());
+		EventQueue ah = n;
+		return ah;
+	}
+	aj = p != null;
+	if(!aj){
+		p = "";
+	}
+	EventQueue v = ResolvePaths(p);
+	for(int x = 0; x < v.F(); x++){
+		k.Clear();
+		p = (string)v.vJ(x);
+		MoveTo(p);
+		aj = !IsIndexedSegment(g);
+		if(!aj){
+			n.Add(p + "/" + g);
+		}
+		else{
+			bool aa = p.EndsWith("/");
+			int ab = GetLength();
+			for(int ac = 0; ac < ab; ac++){
+				string ad = GetLocalNameAt(ac);
+				string ae = GetNamespaceAt(ac);
+				aj = StringHelper.GD(ad) || !StringHelper.GD(ae);
+				if(!aj){
+					SetConfig("CustomNamespace=" + ad + ":" + customNamespaceBase + ad);
+				}
+				string af = GetPrefixAt(ac);
+				aj = StringHelper.GD(g) || TextHelper.e(g, af);
+				if(!aj){
+					continue;
+				}
+				int q;
+				aj = k.ContainsKey(af);
+				if(!aj){
+					// Counts are kept as strings in k and reset for each parent path.
+					k.s(af, "1".ToString());
+				}
+				else{
+					q = int.Parse((string)k.r(af));
+					q++;
+					k.s(af, q.ToString());
+				}
+				q = int.Parse((string)k.r(af));
+				string ag = p;
+				aj = aa;
+				if(!aj){
+					ag += "/";
+				}
+				n.Add(ag + af + "[" + q + "]");
+			}
+		}
+	}
+	EventQueue result = n;
+	return result;
+}
+/// <summary>
+/// True only when the last segment ends in "[n]" with an integer n, as in "/a/b[3]". "/a/b[x]" and
+/// "/a/b" give false.
+/// </summary>
+public bool IsIndexedSegment(string d){
+	bool g = false;
+	string k = d;
+	bool aj = !d.StartsWith("/") || !(d.Length > 1);
+	if(!aj){
+		k = TextHelper.a(d, d.LastIndexOf('/') + 1);
+	}
+	int n = k.IndexOf('[');
+	aj = n > -1 && k.EndsWith("]") && k.Length > 2;
+	if(!aj){
+		bool x = g;
+		return x;
+	}
+	string p = TextHelper.a(k, n + 1, k.Length - 1);
+	bool q = true;
+	try {
+		int.Parse(p);
+	}
+	catch (System.FormatException) 
+	{
+		q = false;
+	}
+	aj = !q;
+	if(!aj){
+		g = true;
+	}
+	bool result = g;
+	return result;
+}
+/// <summary>
+/// Builds one record per path matching d. The path itself is stored under "rss:title". A record
+/// with no values is dropped. Any exception ends reading and returns the records built so far.
+/// </summary>
+public EventQueue ReadRecords(string d){
+	EventQueue g = new EventQueue();
+	try {
+		EventQueue k = ResolvePaths(d);
+		for(int n = 0; n < k.F(); n++){
+			string p = (string)k.vJ(n);
+			NameValueStore q = new NameValueStore();
+			bool ag = this.attributeNames != null;
+			if(ag){
+				for(int v = 0; v < this.attributeNames.Length; v++){
+					MoveTo(p);
+					this.AddAttributeValues(p, this.attributeNames[v], false, v, q);
+				}
+			}
+			ag = !UseDefaultOutput();
+			if(!ag){
+				MoveTo((string)k.vJ(n));
+				this.AddAttributeValues(p, "@", false, 0, q);
+			}
+			string[] x = DataSource.Qt().Do("rawxml#");
+			for(int v = 0; v < x.Length; v++){
+				this.AddAttributeValues((string)k.vJ(n), DataSource.DL(x[v]), true, v, q);
+			}
+			bool aa = this.attributeNames != null && this.attributeNames.Length != 0;
+			if(!aa){
+				MoveTo((string)k.vJ(n));
+				EventQueue ab = ResolveChildPaths((string)k.vJ(n), "");
+				ag = ab.F() > 0;
+				if(ag){
+					for(int v = 0; v < ab.F(); v++){
+						MoveTo((string)ab.vJ(v));
+						ag = GetLength() > 0;
+						if(ag){
+							CollectValues(ResolveChildPaths((string)ab.vJ(v), ""), GetCurrentName(), this.attributeNames, q);
+							continue;
+						}
+						ag = !UseDefaultOutput();
+						if(!ag){
+							this.AddAttributeValues((string)ab.vJ(v), "@" + GetCurrentName() + "_", false, 0, q);
+						}
+						string ac = this.MapAttributeName(DataSource, GetCurrentName());
+						string ad = ReadValue();
+						ag = ad != null;
+						if(!ag){
+							continue;
+						}
+						ag = q.r(ac) != null;
+						if(!ag){
+							q.s(ac, ad);
+							continue;
+						}
+						ag = !(q.r(ac) is string);
+						// A repeated column first becomes a list holding the earlier and the new
+						// value, and later values are appended to that list.
+						if(!ag){
+							EventQueue ae = new EventQueue();
+							ae.Add(q.r(ac));
+							ae.Add(ad);
+							q.s(ac, ae);
+						}
+						else{
+							ag = !(q.r(ac) is EventQueue);
+							if(!ag){
+								((EventQueue)q.r(ac)).Add(ad);
+								continue;
+							}
+						}
+					}
+				}
+				else{
+					ag = StringHelper.GD(ReadValue());
+					if(!ag){
+						q.s(GetCurrentName(), ReadValue());
+					}
+				}
+			}
+			ag = q.e() <= 0;
+			if(!ag){
+				q.s("rss:title", (string)k.vJ(n));
+				g.Add(q);
+			}
+		}
+	}
+	catch (System.Exception) 
+	{
+	}
+	EventQueue af = g;
+	return af;
+}
+/// <summary>
+/// Walks child nodes recursively, naming leaf columns by their ancestor names joined with "_", as
+/// in "parent_child".
+/// </summary>
+private void CollectValues(EventQueue d, string g, string[] k, NameValueStore n){
+	string p = "";
+	bool ab = StringHelper.GD(g);
+	if(!ab){
+		p = g + "_";
+	}
+	for(int q = 0; q < d.F(); q++){
+		MoveTo((string)d.vJ(q));
+		ab = !UseDefaultOutput();
+		if(!ab){
+			this.AddAttributeValues((string)d.vJ(q), "@" + p + GetCurrentName() + "_", false, 0, n);
+		}
+		ab = GetLength() > 0;
+		if(!ab){
+			string v = this.MapAttributeName(DataSource, p + GetCurrentName());
+			string x = ReadValue();
+			ab = x != null;
+			if(!ab){
+				continue;
+			}
+			ab = !n.ContainsKey(v);
+			if(!ab){
+				ab = !(n.r(v) is string);
+				if(!ab){
+					EventQueue aa = new EventQueue();
+					aa.Add(n.r(v));
+					aa.Add(x);
+					n.s(v, aa);
+				}
+				else{
+					EventQueue aa = (EventQueue)n.r(v);
+					aa.Add(x);
+				}
+			}
+			else{
+				n.s(v, x);
+			}
+			continue;
+		}
+		CollectValues(ResolveChildPaths((string)d.vJ(q), ""), p + GetCurrentName(), k, n);
+	}
+}
+/// <summary>
+/// Adds attribute or sub-path values at node d to p. When k is set, a value is written as
+/// name="value". Returns true if any attribute matched.
+/// </summary>
+private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStore p){
+	EventQueue q = null;
+	string v = g;
+	string x = null;
+	bool aa = false;
+	string ab = "";
+	string ac = "";
+	bool av = !(g.IndexOf('@') == -1);
+	if(!av){
+		g = (g.StartsWith("/") ? "" : "/") + g;
+	}
+	MoveTo(d);
+	av = !(g.IndexOf('/') == -1);
+	if(!av){
+		int ad = g.IndexOf('@');
+		g = TextHelper.a(g, ad + 1);
+		string[] ae = StringHelper.Uw(g, ':');
+		av = ae.Length > 1;
+		if(av){
+			ab = ae[0];
+			ac = ae[1];
+		}
+		else{
+			ab = "";
+			ac = ae[0];
+		}
+		av = !UseDefaultOutput();
+		if(!av){
+			// In default-output mode every attribute is taken, so the type filter is no longer
+			// applied.
+			ab = ac;
+		}
+		for(int af = 0; af < GetCount(); af++){
+			string ag = this.GetNameAt(af);
+			av = (GetTypeAt(af).Equals(ab) && GetNameAt(af).Equals(ac)) || UseDefaultOutput();
+			if(!av){
+				continue;
+			}
+			x = GetRawValueAt(af);
+			ac = ag;
+			aa = true;
+			av = k || DataSource == null;
+			if(!av){
+				ac = this.MapAttributeName(DataSource, ac);
+				av = StringHelper.GD(DataSource.LQ("attrname", n));
+				if(!av){
+					ac = DataSource.LQ("attrname", n);
+				}
+			}
+			av = !UseDefaultOutput();
+			if(!av){
+				ac = ab + ac;
+			}
+			av = !k;
+			if(!av){
+				ac = StringHelper.Gz(ac);
+				x = ac + "=\"" + x + "\"";
+			}
+			av = p.r(ac) != null;
+			if(!av){
+				p.s(ac, x);
+			}
+			else{
+				av = !(p.r(ac) is string);
+				if(!av){
+					EventQueue ah = new EventQueue();
+					ah.Add(p.r(ac));
+					ah.Add(x);
+					p.s(ac, ah);
+				}
+				else{
+					av = !(p.r(ac) is EventQueue);
+					if(!av){
+						((EventQueue)p.r(ac)).Add(x);
+					}
+				}
+			}
+			av = UseDefaultOutput();
+			if(!av){
+				break;
+			}
+		}
+	}
+	else{
+		string aj = TextHelper.a(g, g.LastIndexOf('/') + 1);
+		bool ak = true;
+		int ad = aj.IndexOf('@');
+		av = ad > -1;
+		if(av){
+			ac = TextHelper.a(aj, ad + 1);
+			v = TextHelper.a(v, 0, v.LastIndexOf('/'));
+			string[] ae = StringHelper.Uw(ac, ':');
+			av = ae.Length > 1;
+			if(av){
+				ab = ae[0];
+				ac = ae[1];
+			}
+			else{
+				ab = "";
+				ac = ae[0];
+			}
+		}
+		else{
+			ak = false;
+		}
+		av = !d.EndsWith("/");
+		if(!av){
+			// This drops the last two characters, not only the trailing "/".
+			d = TextHelper.a(d, 0, d.Length - 2);
+		}
+		av = !v.StartsWith("/");
+		if(!av){
+			v = TextHelper.a(v, 1);
+		}
+		string ao = d + "/" + v;
+		q = ResolvePaths(ao);
+		bool ap = false;
+		string aq = "";
+		av = k || DataSource == null;
+		if(!av){
+			string ar = this.MapAttributeName(DataSource, ac);
+			av = ar.Equals(ac);
+			if(!av){
+				aq = ar;
+				ap = true;
+			}
+			string @as = DataSource.LQ("attrname", n);
+			av = StringHelper.GD(@as);
+			if(!av){
+				aq = @as;
+				ap = true;
+			}
+		}
+		for(int an = 0; an < q.F(); an++){
+			MoveTo((string)q.vJ(an));
+			av = !ak;
+			if(!av){
+				for(int af = 0; af < GetCount(); af++){
+					av = !(GetTypeAt(af).Equals(ab) && GetNameAt(af).Equals(ac));
+					if(!av){
+						x = GetRawValueAt(af);
+						aa = true;
+						av = !k;
+						if(!av){
+							ac = StringHelper.Gz(ac);
+							x = ac + "=\"" + x + "\"";
+						}
+						break;
+					}
+				}
+			}
+			else{
+				x = ReadValue();
+				av = !k;
+				if(!av){
+					x = GetNodeText();
+				}
+			}
+			string at = StringHelper.Gz(TrimLeadingMarker(g));
+			av = !ap;
+			if(!av){
+				at = aq;
+			}
+			av = p.r(at) != null;
+			if(!av){
+				p.s(at, x);
+			}
+			else{
+				av = !(p.r(at) is string);
+				if(!av){
+					EventQueue ah = new EventQueue();
+					ah.Add(p.r(at));
+					ah.Add(x);
+					p.s(at, ah);
+				}
+				else{
+					av = !(p.r(at) is EventQueue);
+					if(!av){
+						((EventQueue)p.r(at)).Add(x);
+					}
+				}
+			}
+		}
+	}
+	bool au = aa;
+	return au;
+}
+/// <summary>
+/// Expects exactly one "=". "DefaultOutputAll" is handled here, falling back to false on a parse
+/// error. Every other key goes to the reader.
+/// </summary>
+public void SetConfig(string d){
+	string[] g = StringHelper.Uw(d, '=');
+	bool n = g.Length == 2;
+	if(!n){
+		throw new System.ArgumentException("The config must be a key-value pair.");
+	}
+	n = !g[0].ToLower().Equals("defaultoutputall");
+	if(!n){
+		try {
+			this.defaultOutputAll = BooleanParser.e(g[1]);
+		}
+		catch (CompileException) 
+		{
+			this.defaultOutputAll = false;
+		}
+	}
+	else{
+		((MetadataReader)Reader).ConvertValue(d);
+	}
+}
+/// <summary>
+/// Default output applies only when no attribute columns are configured.
+/// </summary>
+public bool UseDefaultOutput(){
+	bool d = this.defaultOutputAll && (this.attributeNames == null || this.attributeNames.Length == 0);
+	return d;
+}
+private string TrimLeadingMarker(string d){
+	string g = d.StartsWith("@") || d.StartsWith("/") ? TextHelper.a(d, 1) : d;
+	return g;
+}
+/// <summary>
+/// Strips namespace prefixes from each "_" part, so "a:b_c:d" becomes "b_d". A case-insensitive
+/// "map:" entry for the full name overrides this result.
+/// </summary>
+public string MapAttributeName(CommandArguments d, string g){
+	bool ad = !(DataSource == null);
+	if(!ad){
+		string ac = g;
+		return ac;
+	}
+	string k = "";
+	string[] n = StringHelper.Uw(g, '_');
+	for(int p = 0; p < n.Length; p++){
+		string[] q = StringHelper.Uw(n[p], ':');
+		ad = p > 0;
+		if(ad){
+			k += "_";
+		}
+		k += q[q.Length - 1];
+	}
+	string[] v = new string[1]{"map:*"};
+	NameValueStore x = LoadNodeTable(d, v);
+	KeyEnumerator aa = x.i();
+	while(aa.Dn()){
+		string ab = (string)aa.DS();
+		ad = g == null || ab == null || !g.ToLower().Equals(TextHelper.a(ab, 4).ToLower());
+		if(!ad){
+			k = (string)x.r(ab);
+			break;
+		}
+	}
+	string result = k;
+	return result;
+}
+public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
+	NameValueStore k = new NameValueStore();
+	for(int n = 0; n < g.Length; n++){
+		string[] p = d.Qt().Do(g[n]);
+		for(int q = 0; q < p.Length; q++){
+			string v = p[q];
+			string x = d.DL(v);
+			k.s(v, x);
+		}
+	}
+	NameValueStore aa = k;
+	return aa;
+}
+/// <summary>
+/// Joins the text of each child with a leading space. Without children the node's own value is
+/// used.
+/// </summary>
+public string GetCombinedText(string d){
+	string g = "";
+	EventQueue k = ResolveChildPaths(d, "");
+	bool x = !(k.F() == 0);
+	if(!x){
+		g = ReadValue();
+	}
+	for(int n = 0; n < k.F(); n++){
+		string p = (string)k.vS(n);
+		MoveTo(p);
+		string q = GetNodeText();
+		g = g + " " + q;
+	}
+	string v = g;
+	return v;
+}
+public virtual int GetCount(){
+	int d = ((MetadataReader)Reader).GetCountB();
+	return d;
+}
+public virtual string GetNameAt(int d){
+	string g = ((MetadataReader)Reader).GetNameB(d);
+	return g;
+}
+public virtual string GetValueAt(int d){
+	string g = ((MetadataReader)Reader).GetValueB(d);
+	return g;
+}
+public virtual string GetTypeAt(int d){
+	string g = ((MetadataReader)Reader).GetTypeB(d);
+	return g;
+}
+public virtual string GetRawValueAt(int d){
+	string g = ((MetadataReader)Reader).GetDescriptionB(d);
+	return g;
+}
+public virtual int GetLength(){
+	int d = ((MetadataReader)Reader).GetCountC();
+	return d;
+}
+public virtual string GetPrefixAt(int d){
+	string g = ((MetadataReader)Reader).GetNameC(d);
+	return g;
+}
+public virtual string GetNamespaceAt(int d){
+	string g = ((MetadataReader)Reader).GetValueC(d);
+	return g;
+}
+public virtual string GetLocalNameAt(int d){
+	string g = ((MetadataReader)Reader).GetTypeC(d);
+	return g;
+}
+public virtual string GetKeyAt(int d){
+	string g = ((MetadataReader)Reader).GetDescriptionC(d);
+	return g;
+}
+public virtual string GetCurrentName(){
+	string d = ((MetadataReader)Reader).GetStringH();
+	return d;
+}
+public virtual string GetCurrentPath(){
+	string d = ((MetadataReader)Reader).GetStringM();
+	return d;
+}
+public virtual string GetCurrentNamespace(){
+	string d = ((MetadataReader)Reader).GetStringX();
+	return d;
+}
+public virtual string GetCurrentText(){
+	string d = ((MetadataReader)Reader).GetStringB();
+	return d;
+}
+public virtual void MoveTo(string d){
+	((MetadataReader)Reader).SetStringValue(d);
+}
+public virtual bool TestXPath(string d){
+	bool g = StringHelper.sh(((MetadataReader)Reader).ConvertValue("HasXPath=" + d), false);
+	return g;
+}
+public virtual string GetRootName(){
+	string d = ((MetadataReader)Reader).GetStringZ();
+	return d;
+}
+public virtual string GetNodeText(){
+	string d = ((MetadataReader)Reader).GetStringJO();
+	return d;
+}
+public virtual string ReadValue(){
+	string d = ((MetadataReader)Reader).GetStringJq();
+	return d;
+}
+public virtual string GetPathAt(int d){
+	string g = ((MetadataReader)Reader).GetNameA(d);
+	return g;
+}
+public virtual int GetDepth(){
+	int d = ((MetadataReader)Reader).GetCountA();
+	return d;
+}
+public virtual string GetChildNameAt(int d){
+	string g = ((MetadataReader)Reader).GetValueA(d);
+	return g;
+}
+public static string PathSeparator = "/";
+private bool defaultOutputAll = false;
+private string customNamespaceBase = "http://www.w3.org/XML/melmetro/namespace/";
+}
+}

@@ -1,0 +1,47 @@
+using System;
+
+namespace ODataProvider {
+internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionCommandBase, ScriptSource {
+  public void Execute(CommandArguments args) {
+    Initialize(args);
+
+    BuildNavigationRequest(args);
+  }
+
+  public void BuildNavigationRequest(CommandArguments args) {
+    string fromTable = Context.DL("fromtable");
+    EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.O(Connection, fromTable);
+    string keyType = "";
+    string tableUrl;
+    if(StringHelper.GD(ServiceUrl)) {
+      ServiceUrl = RequestData.Dk("url");
+    }
+
+    tableUrl = BuildTableUrl(ServiceUrl, fromTable, args, IncludeMetadata);
+    for(int i = 0; i < columns.Length; i++) {
+      if(columns[i].GetIsKey()) {
+        keyType = columns[i].GetExtraInfo("other:internaldatatype");
+        break;
+      }
+    }
+    bool convertToGmt = Connection.GetBoolProperty("convertdatetimetogmt", false) ? 
+      Connection.GetBoolProperty("convertdatetimetogmt", false) : 
+      Connection.GetBoolProperty("ConvertToGMT", false);
+    double version = GetODataVersionNumber();
+    RequestData.AI("odataversion", (version + "").Replace(',', '.'));
+    RequestData.AI("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.DL("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
+    RequestData.AI("destinationentityset", args.DL("navigationproperty"));
+    args.UE(new EntityLinkOperation(), RequestData, this);
+  }
+
+  public string GetDescription() {
+    string description = "";
+    return description;
+  }
+
+  public void Finish(BuilderState state) {
+    Context.Qy();
+  }
+  protected internal bool IncludeMetadata = false;
+}
+}

@@ -1,0 +1,23 @@
+namespace ODataProvider {
+    using System.Data.CData.Sql;
+
+    /// <summary>
+    /// A list of condition nodes with a pending flag that can only be cleared, never set again.
+    /// </summary>
+    class FlaggedRowList : ValueList<ConditionNode> {
+        private bool emit;
+
+        public FlaggedRowList(bool pending) {
+            emit = pending;
+        }
+
+        public bool HasPendingChanges() {
+            bool result = emit;
+            return result;
+        }
+
+        public void ClearPending() {
+            emit = false;
+        }
+    }
+}

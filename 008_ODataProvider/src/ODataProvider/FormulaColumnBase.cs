@@ -1,0 +1,87 @@
+namespace ODataProvider {
+using EvdeFen.Sql;
+
+/// <summary>
+/// Base for columns computed from a formula; column info is set by BindColumn and falls back to the
+/// default until then.
+/// </summary>
+internal abstract class FormulaColumnBase : ExpressionBase {
+    private ValueList<ChildNode> children;
+    private ColumnInfo columnInfo = null;
+
+    protected abstract ColumnInfo CreateColumnInfo(BindContext a);
+
+    protected abstract CriteriaValue EvaluateDefault(EvalContext a);
+
+    protected abstract CriteriaValue EvaluateOrNull(EvalContext a);
+
+    internal FormulaColumnBase(SqlFormulaColumn b, string c, ConditionNode d) : base(c, d) {
+        Formula(b);
+    }
+
+    protected override ColumnInfo ResolveColumnInfo(int b, int c) {
+        ColumnInfo d = columnInfo != null ? columnInfo : DefaultColumnInfo(b);
+        return d;
+    }
+
+    /// <summary>
+    /// A null old child appends the new one; otherwise only the first child with the same reference
+    /// is replaced, and nothing happens if none matches.
+    /// </summary>
+    public override void ReplaceChild(ChildNode b, ChildNode c) {
+        ValueList<ChildNode> d = GetChildren();
+        bool e = b == null;
+        if (e) {
+            d.Add(c);
+            return;
+        }
+        
+        for (int g = 0; g < d.GetCount(); g++) {
+            ChildNode j = d.Get(g);
+            bool k = (object)j == (object)b;
+            if (k) {
+                d.Set(g, c);
+                return;
+            }
+        }
+    }
+
+    /// <summary>
+    /// Children are created lazily, so this never returns null.
+    /// </summary>
+    public override ValueList<ChildNode> GetChildren() {
+        bool b = children == null;
+        if (b) {
+            children = new ValueList<ChildNode>();
+        }
+        
+        ValueList<ChildNode> c = children;
+        return c;
+    }
+
+    public override bool AreChildrenConstant() {
+        foreach (ChildNode a in GetChildren()) {
+            bool b = a.AreChildrenConstant();
+            if (!b) {
+                return false;
+            }
+        }
+        
+        return true;
+    }
+
+    public override void BindColumn(BindContext a) {
+        columnInfo = CreateColumnInfo(a);
+    }
+
+    protected override CriteriaValue EvaluateFirst(EvalContext a) {
+        CriteriaValue b = EvaluateDefault(a);
+        return b;
+    }
+
+    public override CriteriaValue EvaluateWithFallback(EvalContext a) {
+        CriteriaValue b = EvaluateOrNull(a);
+        return b;
+    }
+}
+}

@@ -1,0 +1,39 @@
+using System.Collections;
+using System.Collections.Generic;
+using System.Data.CData.Sql;
+namespace ODataProvider
+{
+	/// <summary>
+	/// Mark state can only be cleared after construction, never set again. The owner is fixed at
+	/// creation.
+	/// </summary>
+	internal class GroupedRow : RowBase, IGroupRow, EvalContext, IList<CriteriaValue>, ICollection<CriteriaValue>, IEnumerable<CriteriaValue>, IEnumerable
+	{
+		private bool marked;
+
+		private IGroupKey owner;
+
+		public GroupedRow(int size, bool isMarked, IGroupKey groupOwner) : base(size)
+		{
+			this.marked = isMarked;
+			this.owner = groupOwner;
+		}
+
+		public bool IsMarked()
+		{
+			bool result = this.marked;
+			return result;
+		}
+
+		public void ClearMark()
+		{
+			this.marked = false;
+		}
+
+		public IGroupKey GetOwner()
+		{
+			IGroupKey result = this.owner;
+			return result;
+		}
+	}
+}

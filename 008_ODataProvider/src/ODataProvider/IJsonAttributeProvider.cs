@@ -1,0 +1,10 @@
+using System;
+
+namespace ODataProvider {
+    internal interface IJsonAttributeProvider {
+        /// <summary>
+        /// Returns the attribute it provides for the given one.
+        /// </summary>
+        Attribute GetAttribute(Attribute attribute);
+    }
+}

@@ -1,0 +1,11 @@
+using EvdeFen.Sql;
+
+namespace ODataProvider {
+    /// <summary>
+    /// Notified both before and after a transform.
+    /// </summary>
+    internal interface IJsonTransformListener {
+        void OnTransformed(TransformEventArgs args);
+        void OnTransforming(TransformEventArgs args);
+    }
+}

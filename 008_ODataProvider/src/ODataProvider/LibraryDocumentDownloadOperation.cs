@@ -1,0 +1,109 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ODataProvider{
+	internal class LibraryDocumentDownloadOperation : FileDownloadOperation
+	{
+		public override void PrepareRequest()
+		{
+			string[] c = RequiredInputs;
+			
+			for (int i = 0; i < c.Length; i++)
+			{
+				string text = c[i];
+				bool flag = StringHelper.GD(request.DL(text));
+				if (flag)
+				{
+					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]
+					{
+						text
+					});
+				}
+			}
+			
+			fileName = request.DL("file");
+			string b = TrimTrailingSlash(request.DL("url"));
+			string b2 = request.DL("remotefile");
+			string d = ResolveLibraryName(request.DL("library"));
+			string d2 = BuildServerRelativePath(d, b2);
+			remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			{
+				b,
+				d2
+			});
+		}
+
+		private static readonly string UrlFormat = "{0}/_api/web/GetFileByServerRelativeUrl('{1}')/$value";
+
+		public static string[] RequiredInputs = new string[]
+		{
+			"file",
+			"library",
+			"remotefile"
+		};
+
+		private string BuildServerRelativePath(string a, string b)
+		{
+			bool flag = !StringHelper.u(b, LK.Uo.u, true) && !StringHelper.u(b, "\\", true);
+			string a2;
+			if (!flag)
+			{
+				flag = StringHelper.jW(b, a, true);
+				if (flag)
+				{
+					a2 = "/" + b.ToLower().Substring(b.ToLower().IndexOf(a.ToLower()));
+				}
+				else
+				{
+					throw ErrorMessages.CreateError("DownloadDocument", "The input '{0}' must be consistent with the input '{1}'.", new string[]
+					{
+						"Library",
+						"RemoteFile"
+					});
+				}
+			}
+			else
+			{
+				b = StringHelper.jk(b, "\\", "/");
+				flag = StringHelper.u(b, "/", false);
+				if (!flag)
+				{
+					b = "/" + b;
+				}
+
+				a2 = "/" + a + b;
+			}
+
+			string result = StringHelper.Gm(a2);
+			return result;
+		}
+
+		private string ResolveLibraryName(string a)
+		{
+			string b = a;
+			SharePointConnection2 connection = (SharePointConnection2)this.request.DD("connection");
+			TableInfoList tables;
+			try
+			{
+				tables = new TableInfoList(connection.GetTables(null, null, null));
+			}
+			catch (Exception ex)
+			{
+				throw ErrorMessages.CreateError("DownloadDocument", StringHelper.WL(ex), new object[0]);
+			}
+
+			bool flag = tables.e(a.ToLower());
+			if (flag)
+			{
+				string findLibrary = tables.GetExtraInfo6(a.ToLower(), "other:entitytypename");
+				flag = !StringHelper.GD(findLibrary);
+				if (flag)
+				{
+					b = FieldTypeNames.DecodeFieldName(findLibrary);
+				}
+			}
+
+			return b;
+		}
+	}
+}

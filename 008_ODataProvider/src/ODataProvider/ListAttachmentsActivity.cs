@@ -1,0 +1,98 @@
+using System;
+
+namespace ODataProvider
+{
+	internal class ListAttachmentsActivity : ConnectionCommandBase, IJsonStringWriter
+	{
+		private CommandArguments rsbevent;
+		private EventQueue mResults = new EventQueue();
+
+		public void Execute(CommandArguments rsbevent)
+		{
+			this.rsbevent = rsbevent;
+			IOptionWriterPublic request = new IOptionWriterPublic(this);
+			SharePointConnectionBuilder.WriteOptionsPublic(rsbevent, request);
+			if(StringHelper.usePlatformHttpClient())
+			{
+				StringHelper.preparePlatformHttpClient(rsbevent, null);
+				request.setOptionalConnectionSetting("UsePlatformHTTPClient=true");
+			}
+			if(StringHelper.isEmpty(rsbevent.get("list")))
+			{
+				request.setListName(rsbevent.get("library"));
+			}
+			else
+			{
+				request.setListName(rsbevent.get("list"));
+			}
+
+			String cookieValue = request.setOptionalConnectionSetting("HttpCookies");
+			if (!StringHelper.isEmpty(cookieValue))
+			{
+				request.setOptionalConnectionSetting("HttpCookies="+cookieValue);
+			}
+
+			try
+			{
+				request.listAttachments(rsbevent.get("itemid"));
+			}
+			catch (BatchException e)
+			{
+				SharePointConnectionBuilder.LogDiagnosticsWithException(rsbevent, request, e);
+				SharePointConnectionBuilder.ThrowUnlessIgnorable(e);
+			}
+			SharePointConnectionBuilder.LogDiagnostics(rsbevent, request);
+
+			for(int i = 0; i < mResults.size(); ++i)
+			{
+				rsbevent.put("url", (String)mResults.get(i));
+				rsbevent.cloneandexpire();
+			}
+		}
+
+		public String GetDescription()
+		{
+			String info = GetInfoXml();
+			return info;
+		}
+
+		protected internal virtual String GetInfoXml()
+		{
+			String info = "<mirorel:info desc='Lists all the items in a list on a SharePoint site.'>" +
+													  DescriptionBuilder.build(SharePointConnectionBuilder.ProviderAlias) +
+													  SharePointConnectionBuilder.FullInputsSchema +
+													  SharePointConnectionBuilder.ListInputSchema +
+													  "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
+													  "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"+
+													  "<input name=fields    \t\tdesc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" +
+													  "<input name=itemid        desc='The id of the item in the list to list attachments for.' required='true' />" +
+														"<output name=url          desc='The url of the attachment.'/>"+
+													  "</mirorel:info>";
+			return info;
+		}
+
+		protected internal virtual String GetListPrefix()
+		{
+			String str = "";
+			return str;
+		}
+
+		public void WriteString(String url)
+		{
+			mResults.Add(url);
+		}
+
+		public void WriteNumbered(int code, String text) { }
+
+		public void WriteTriple(int code, String text, String nativecode, String nativetext) { }
+
+		public void WritePacked(byte[] data, String widths, String heights, String density, bool[] cancelflag)
+		{ 
+            try {
+                cancelflag[0] = CertificateFilter.displayimage(rsbevent, data, cancelflag[0]);
+            } catch (System.Exception) { }
+        }
+
+		public void WriteTail(String asyncid) { }
+	}
+}

@@ -1,0 +1,9 @@
+using System;
+namespace ODataProvider
+{
+	internal class NamedText
+	{
+		public System.String Label = "";
+		public System.String Detail = "";
+	}
+}

@@ -1,0 +1,35 @@
+using System;
+namespace ODataProvider
+{
+	internal class NavigationColumnWriter : ODataProvider.ODataRequestBuilder , ConnectionCommandBase
+	{
+		public void  Run(ODataProvider.CommandArguments args)
+		{
+			this.Initialize(args);
+			this.WriteNavigationColumns(args);
+        }
+
+		/// <summary>
+		/// Writes one row for every navigation column of the requested table.
+		/// </summary>
+		public void  WriteNavigationColumns(ODataProvider.CommandArguments args)
+		{
+			EvdeFen.Sql.ColumnInfo[] cols = ODataProvider.ColumnProvider.O((EvdeFen.Sql.IDataConnection) this.Connection, args.DL("tablename"));
+			for (int i = 0; i < cols.Length; i++)
+			{
+				if (ODataProvider.StringHelper.sh(cols[i].GetExtraInfo("other:isnavigation"),false))
+				{
+					args.LD("name", cols[i].GetExtraInfo("other:internalcolumnname"));
+					args.LD("associatedtable", cols[i].GetExtraInfo("other:navgationreftable"));
+					args.Qy();
+				}
+			}
+		}
+
+		public string  GetName()
+		{
+			System.String message = "";
+			return message;
+		}
+    }
+}

@@ -1,0 +1,65 @@
+namespace ODataProvider {
+  internal class NavigationViewLister : ODataRequestBuilder, ConnectionCommandBase {
+    protected internal bool useSimpleNames = false;
+    protected internal bool navigationDisabled = false;
+    protected internal bool navigationAsViews = true;
+    internal string pathPrefix = "";
+
+    public void Execute(CommandArguments args) {
+      Initialize(args);
+      LoadNavigation(args);
+    }
+
+    /// <summary>
+    /// Navigation properties are listed as views only when the connection option allows it. The
+    /// misspelled option name is also accepted.
+    /// </summary>
+    public void LoadNavigation(CommandArguments args) {
+      if (StringHelper.GD(ServiceUrl)) {
+        ServiceUrl = RequestData.Dk("url");
+      }
+
+      this.navigationAsViews = Connection.xy("NavigationPropertiesAsViews", this.navigationAsViews);
+      if (!this.navigationAsViews) {
+        this.navigationAsViews = Connection.xy("NavigationProperitesAsViews", false);
+      }
+
+      SessionOperation session = new SessionOperation();
+      if (this.navigationAsViews) {
+        useSimpleNames = Connection.xy("UseSimpleNames", false);
+        args.LJ(session, RequestData);
+      }
+
+      // The session is read even when no request ran, but it is only walked when navigation views
+      // are enabled.
+      QueryNode node = session.GetSession();
+      if (this.navigationAsViews) {
+        AddNavigationViews(node, args);
+      }
+    }
+
+    public string Describe() {
+      string result = "";
+      return result;
+    }
+
+    private void AddNavigationViews(QueryNode node, CommandArguments args) {
+      foreach (MetadataCache cache in node.Items) {
+        foreach (ColumnInfo3 entity in cache.AssociationSets) {
+          foreach (SortableEntry relation in entity.Parent.Relations) {
+            // Each navigation view is named Entity_Relation, for example Orders_Customer, and its
+            // href is ServiceUrl + "Orders/Customer".
+            string tableName = entity.Name + "_" + relation.SortName;
+            Context.LD("TableName", ODataRequestBuilder.TruncateToMaxLength(useSimpleNames ? StringHelper.bf(tableName) : tableName));
+            Context.LD("other:ParentIsSingle", entity.IsHidden.ToString());
+            Context.LD("other:TableRealName", tableName);
+            Context.LD("other:TableHref", ServiceUrl + entity.Name + "/" + relation.SortName);
+            Context.LD("other:TableKind", relation.IsSelected ? "navigation_set" : "navigation_single");
+            Context.LD("other:IsResourceURL", "false");
+            Context.Qy();
+          }
+        }
+      }
+    }
+  }
+}

@@ -1,0 +1,94 @@
+using System;
+using System.Data.CData.Sql;
+
+
+
+using ODataProvider;
+namespace ODataProvider
+{
+	internal class NotCondition : UnaryCondition, ConditionNode, ConditionBase
+	{
+		private bool requiresFullScan;
+
+		private string alias;
+
+		private SqlConditionNot condition;
+
+		public NotCondition(SqlConditionNot notCondition, ConditionNode parent, SqlJoin join, bool fullScan) : base("NOT", parent)
+		{
+			this.requiresFullScan = fullScan;
+			// The condition is added as a child before the field is set. Keep this order if
+			// AddChild reads state from the node.
+			this.AddChild(notCondition);
+			this.condition = notCondition;
+			SqlTable sqlTable = (join == null) ? null : join.GetTable();
+			this.alias = ((sqlTable == null) ? null : sqlTable.GetAlias());
+		}
+
+		public SqlExpression GetCondition()
+		{
+			SqlExpression result = this.condition;
+			return result;
+		}
+
+		public override void ApplyOrdering(BindContext context)
+		{
+			base.ApplyOrdering(context);
+			ConditionNode operand = this.GetOperand();
+			if (operand != null)
+			{
+				// NOT takes the value type of its operand after the base has applied ordering.
+				this.SetValueType(operand.GetValueType());
+			}
+		}
+
+		protected override CriteriaValue NegateValue(CriteriaValue value)
+		{
+			CriteriaValue result;
+			// Three-valued logic applies: NOT of null is Unknown.
+			if (value.IsNull())
+			{
+				result = CriteriaResult.Unknown;
+			}
+			else
+			{
+				// Anything other than True becomes True, so False and any other non-null value
+				// both negate to True.
+				result = ((value.CompareTo(CriteriaResult.True) == 0) ? CriteriaResult.False : CriteriaResult.True);
+			}
+			return result;
+		}
+
+		public override bool IsSingleOperand()
+		{
+			bool result = true;
+			return result;
+		}
+
+		public override bool NeedsFullScan()
+		{
+			bool result = base.NeedsFullScan() || this.requiresFullScan;
+			return result;
+		}
+
+		public override bool HasAlias()
+		{
+			// A NOT built without a join table can still report an alias through the base, even
+			// though GetAlias returns null here.
+			bool result = this.alias != null || base.HasAlias();
+			return result;
+		}
+
+		public override string GetAlias()
+		{
+			string result = this.alias;
+			return result;
+		}
+
+		protected override CriteriaValue NormalizeValue(CriteriaValue value)
+		{
+			CriteriaValue result = this.NegateValue(value);
+			return result;
+		}
+	}
+}

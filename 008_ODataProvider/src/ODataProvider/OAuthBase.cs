@@ -1,0 +1,138 @@
+using System;
+
+namespace ODataProvider {
+internal class OAuthBase : ODataRequestBuilder {
+  protected internal virtual void LoadSettings() {
+    OAuthVersion = Connection.GetConnectionProperty("OAuthVersion");
+    AuthorizationUrl = Connection.GetConnectionProperty("OAuthAuthorizationUrl");
+    AccessTokenUrl = Connection.GetConnectionProperty("OAuthAccessTokenUrl");
+    RequestTokenUrl = Connection.GetConnectionProperty("OAuthRequestTokenUrl");
+    RefreshTokenUrl = Connection.GetConnectionProperty("OAuthRefreshTokenURL");
+
+    AzureResource = Connection.GetConnectionProperty("AzureADResource");
+    AzureTenant = Connection.GetConnectionProperty("AzureADTenant");
+
+    GrantType = Connection.GetConnectionProperty("OAuthGrantType");
+    ClientId = Connection.GetConnectionProperty("oauthclientid");
+    ClientSecret = Connection.GetConnectionProperty("oauthclientsecret");
+
+    if(!StringHelper.GD(Connection.GetConnectionProperty("CallbackUrl"))) {
+      CallbackUrl = Connection.GetConnectionProperty("CallbackUrl");
+    }
+  }
+
+  protected internal void GetDateTimeFormat() {
+    RequestData.AI("version", OAuthVersion);
+    RequestData.AI("OAuthAuthorizationUrl", AuthorizationUrl);
+    RequestData.AI("OAuthAccessTokenUrl", AccessTokenUrl);
+    if(!StringHelper.GD(AzureResource)) {
+      RequestData.AI("oauthparam:resource", AzureResource);
+      if(!StringHelper.GD(AzureTenant)) {
+        RequestData.AI("version", AzureTenant);
+      }
+    }
+    RequestData.AI("callbackurl", CallbackUrl);
+    RequestData.AI("oauthversion", OAuthVersion);
+  }
+
+  protected internal void RequestAccessToken(CommandArguments args) {
+    LoadSettings();
+    GetDateTimeFormat();
+    if(!StringHelper.GD(args.DL("granttype"))) {
+      GrantType = args.DL("granttype");
+    }
+
+    RequestData.AI("granttype", GrantType);
+    if(!StringHelper.GD(OAuthVersion)) {
+      if(OAuthVersion.Equals("1.0") && StringHelper.GD(RequestTokenUrl)) {
+        throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
+      }
+    }
+
+    if(StringHelper.GD(AccessTokenUrl)) {
+      throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
+    }
+
+    if("REFRESH".Equals(GrantType) && !StringHelper.GD(RefreshTokenUrl)) {
+      RequestData.AI("OAuthAccessTokenUrl", RefreshTokenUrl);
+    }
+
+    if(!StringHelper.sN(GrantType, "PASSWORD") && (StringHelper.GD(ClientId) || StringHelper.GD(ClientSecret))) {
+      throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
+    }
+
+    if(!StringHelper.GD(args.DL("authmode"))) {
+      string authMode = args.DL("authmode");
+      if(authMode.ToLower().Equals("web")) {
+        RequestData.AI("authmode", "Web");
+      }
+      else {
+        RequestData.AI("authmode", "App");
+      }
+    }
+
+    if(!StringHelper.GD(Context.DL("AuthToken"))) {
+      RequestData.AI("AuthToken", Context.DL("AuthToken"));
+    }
+
+    if(!StringHelper.GD(Context.DL("AuthSecret"))) {
+      RequestData.AI("AuthSecret", Context.DL("AuthSecret"));
+    }
+
+    if(!StringHelper.GD(Context.DL("CallbackUrl"))) {
+      RequestData.AI("CallbackUrl", Context.DL("CallbackUrl"));
+    }
+
+    RunOperation();
+  }
+
+  protected internal virtual void RunOperation() {
+
+  }
+  public string AzureResource = null;
+  public string AzureTenant = null;
+  public string CallbackUrl = null;
+  public string ClientId = null;
+  public string ClientSecret = null;
+  public string GrantType = null;
+  public string OAuthVersion = null;
+  public string AuthorizationUrl = null;
+  public string AccessTokenUrl = null;
+  public string RequestTokenUrl = null;
+  public string RefreshTokenUrl = null;
+}
+
+internal class OAuthTokenOperation : OAuthBase, ConnectionCommandBase {
+  public void Execute(CommandArguments args) {
+    Initialize(args);
+
+    RequestAccessToken(args);
+  }
+
+  protected internal override void RunOperation() {
+    Context.LJ(new GetAccessTokenOperation(), RequestData);
+  }
+
+  public string GetDescription() {
+    string description = "";
+    return description;
+  }
+}
+
+internal class OAuthRequestOperation : OAuthBase, ConnectionCommandBase {
+  public void Execute(CommandArguments args) {
+    Initialize(args);
+
+    RequestAccessToken(args);
+  }
+
+  protected internal override void RunOperation() {
+    Context.LJ(new GetAuthorizationUrlOperation(), RequestData);
+  }
+
+  public string GetDescription() {
+    string description = "";
+    return description;
+  }
+}
+}

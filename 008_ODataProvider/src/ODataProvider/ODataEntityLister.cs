@@ -1,0 +1,112 @@
+using System;
+
+namespace ODataProvider {
+  internal class ODataEntityLister : ODataRequestBuilder, ConnectionCommandBase, ScriptSource {
+    private string entityBaseUrl;
+
+    protected internal ValueList<string> seenNames = new ValueList<string>();
+    internal bool useSimpleNames = false;
+    internal bool allowResourceUrl = false;
+    internal string contentType = "";
+
+    public void Execute(CommandArguments args) {
+      Initialize(args);
+      ConfigureConnection(args);
+    }
+
+    /// <summary>
+    /// Reads connection flags into the request, adds a CSRF fetch header when needed, and then runs
+    /// the request with this object receiving each row.
+    /// </summary>
+    public void ConfigureConnection(CommandArguments args) {
+      allowResourceUrl = Connection.xy("AllowResourceUrl", allowResourceUrl);
+      RequestData.AI("allowresourceurl", allowResourceUrl.ToString());
+      useSimpleNames = Connection.xy("UseSimpleNames", false);
+
+      entityBaseUrl = RequestData.Dk("url");
+      if (!StringHelper.GD(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
+        entityBaseUrl += "/";
+      }
+
+      RequestData.AI("addHeadersToOutput", "true");
+
+      // Asks the server for a CSRF token only when one is required and none is stored on the
+      // connection yet.
+      if (UseCsrfToken && StringHelper.GD(Connection.GetConnectionProperty("_sapcsrftoken"))) {
+        RequestData.AH("header:name", "X-CSRF-Token");
+        RequestData.AH("header:value", "Fetch");
+      }
+
+      args.UE(new ClearOperation(), RequestData, this);
+    }
+
+    public string Describe() {
+      CamlStringBuilder sb = new CamlStringBuilder();
+      sb.vQ("<mirorel:info                     desc='Lists the entities in OData.'>");
+      sb.vQ("<input name='*'               desc='There may be several inputs.' />");
+      sb.vQ("<output name='TableName'     desc='The name of the item.' />");
+      sb.vQ("<output name='other:TableHref'     desc='The URL to the item.' />");
+      sb.vQ("<output name='other:TableKind'     desc='The kind of item.' />");
+      sb.vQ("</mirorel:info>");
+      string result = sb.ToString();
+      return result;
+    }
+
+    public virtual void RegisterEntity(BuilderState row) {
+      string dataFormat = Connection.GetConnectionProperty("DataFormat");
+      // Only the first row with a content type sets it, and only when DataFormat is empty or AUTO.
+      if (StringHelper.GD(contentType) && !StringHelper.GD(row.Dk("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.sN(dataFormat, "AUTO"))) {
+        contentType = row.Dk("contenttype");
+      }
+
+      string kind = row.Dk("kind");
+      string name = row.Dk("name");
+      string title = row.Dk("title");
+      if (StringHelper.GD(title)) {
+        title = name;
+      }
+
+      // Only EntitySet and Singleton kinds become tables. Duplicate titles are skipped, but the
+      // list records names, so this check only catches titles that equal a stored name.
+      if (!seenNames.Contains(title) && !StringHelper.GD(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
+        if (useSimpleNames) {
+          row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(StringHelper.bf(title)));
+        } else {
+          row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(title));
+        }
+        Context.LD("other:TableRealName", name);
+
+        string href = row.Dk("href");
+        // When the row has no href, it is built from the base URL, which ends in a slash whenever
+        // it is not empty.
+        if (StringHelper.GD(href)) {
+          href = entityBaseUrl + StringHelper.GI(name);
+        }
+        Context.LD("other:TableHref", href);
+        Context.LD("other:TableKind", row.Dk("kind"));
+        Context.LD("other:ContentType", contentType);
+
+        if (allowResourceUrl && Connection.GetConnectionProperty("Url").Contains(row.Dk("href"))) {
+          Context.LD("other:IsResourceURL", "true");
+          Context.LD("Description", "The ResourceUrl table.");
+        } else {
+          Context.LD("other:IsResourceURL", "false");
+        }
+
+        seenNames.Add(name);
+        Context.Qy();
+      }
+
+      // Service URL and table feed data are stored on the connection from every row, whether or
+      // not the row became a table.
+      if (!StringHelper.GD(row.Dk("_odataserviceurl"))) {
+        Connection.SetConnectionProperty("_odataserviceurl", row.Dk("odata:_odataserviceurl"));
+      }
+      if (!StringHelper.GD(row.Dk("_odatatablefeeddata"))) {
+        Connection.SetConnectionProperty("_odatatablefeeddata", row.Dk("odata:_odatatablefeeddata"));
+      }
+
+      ODataRequestBuilder.ReadSessionHeaders(UseCsrfToken, Connection, row);
+    }
+  }
+}

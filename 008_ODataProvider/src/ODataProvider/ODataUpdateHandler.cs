@@ -1,0 +1,227 @@
+using System;
+using System.Data.Common;
+using System.Text;
+using System.Linq;
+using EvdeFen.Sql;
+using EvdeFen;
+using System.Text.RegularExpressions;
+
+namespace ODataProvider {
+  class ODataUpdateHandler: ODataRequestBuilder, ConnectionCommandBase {
+    public void Process(CommandArguments args) {
+      Initialize(args);
+
+      this.ExecuteUpdate(args);
+    }
+
+    public void ExecuteUpdate(CommandArguments args) {
+      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.DD("query");
+      bool condition = parser.GetUpdate() == null || parser.GetUpdate().GetSelect() != null;
+      if (!condition) {
+        try {
+          condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
+          if (!condition) {
+            RequestData.AI("httpmethod", Connection.GetConnectionProperty("UpdateHTTPMethod"));
+          } else {
+            condition = StringHelper.GD(HttpMethod);
+            if (!condition) { RequestData.AI("", HttpMethod); }
+          }
+          ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
+        } catch (CompileException ex) {
+          condition = !StringHelper.WL(ex).Contains("Resource not found for the segment") && !StringHelper.WL(ex).Contains("The specified entity does not exist.") && !StringHelper.WL(ex).Contains("Resource could not be discovered.") && !StringHelper.WL(ex).Contains("Id is malformed.");
+          if (!condition) {
+            throw new ConnectorFaultException(StringHelper.WL(ex));
+          }
+          throw ex;
+        }
+      } else {
+        ExecuteBatchUpdate(args);
+      }
+    }
+
+    private void ExecuteBatchUpdate(CommandArguments args) {
+
+      RequestData.AI("useidurl", UseIdUrl.ToString());
+      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.DD("query");
+      //the option needed to override batch IDs for reproducable tests
+      Boolean useFixedIds = !StringHelper.GD(Connection.GetConnectionProperty("HTTPTestFile"));
+      String batchId = useFixedIds ? "guid" : Guid.NewGuid().ToString();
+      CamlStringBuilder batch = new CamlStringBuilder();
+      batch.vQ("--batch_" + batchId + "\r\n");
+
+      String changesetId = useFixedIds ? "guid" : Guid.NewGuid().ToString();
+      batch.vQ("Content-Type: multipart/mixed; boundary=changeset_" + changesetId + "\r\n\r\n");
+
+      TableInfo table = ColumnProvider.Y(args, parser.GetStatement().GetTableName(), true);
+      string sourceTblName = parser.GetUpdate().GetSelect().GetTable().GetName();
+      string destTblName = table.GetTableName();
+      String tableHRef = table.GetExtraInfo("other:TableHref");
+      String host = TextHelper.a(tableHRef, tableHRef.IndexOf("://") + 3);
+      bool condition = host.IndexOf("/") > -1;
+      if (condition) {
+        host = TextHelper.a(host, 0, host.IndexOf("/"));
+      }
+      double version = GetODataVersionNumber();
+      string contentType = GetContentType(table);
+
+      StringDictionary<String, ColumnMetadata> dictionary = new StringDictionary<String, ColumnMetadata>();
+      StringDictionary<String, String> aliasMap = new StringDictionary<String, String>();
+      NamedText connectionBuilder = new NamedText();
+      this.LoadEntityMetadata(destTblName, args, dictionary, aliasMap, connectionBuilder);
+
+      ConnectionInfo connectionInfo = Connection.u();
+      BuilderState[] result = null;
+
+      try {
+        if (!StringHelper.GD(sourceTblName)) {
+          result = connectionInfo.i(sourceTblName);
+        }
+      } catch (Exception ex) {
+        throw new ClientException(ErrorFormatter.X(ex));
+      }
+
+      //Build the batch
+      EventQueue batchArray = new EventQueue();
+
+      condition = !StringHelper.GD(HttpMethod);
+      if (!condition) { HttpMethod = GetODataVersionNumber() >= 3 ? "PATCH" : "PUT"; }
+      condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
+      if (!condition) { HttpMethod = StringHelper.GT(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
+      if (result.Length > 0) {
+        string[] keyArr = result[0].Do("*");
+        for (int i = 0; i < result.Length; i++) {
+          BuilderState row = result[i];
+          string etag = EncodeEtag(row.Dk("etag"));
+          string entityPath = BuildKeyPredicate(dictionary, table, version, false, row, "");
+
+          // Add the update operation to the batch
+          batch.vQ("--changeset_" + changesetId + "\r\n");
+          batch.vQ("Content-Type: application/http\r\nContent-Transfer-Encoding: binary\r\n\r\n");
+          batch.vQ(HttpMethod + " " + entityPath + this.GetUrlPrefix() + " HTTP/1.1\r\nHost: " + host +
+            "\r\nAccept-Encoding: gzip, deflate" + "\r\nContent-Type: " + contentType + "\r\nContent-ID: " + (i + 1) + "\r\n");
+
+          condition = UseCsrfToken;
+          if (condition) {
+            batch.vQ("Cookie: " + Connection.GetConnectionProperty("_sapcookie") + "\r\n");
+            batch.vQ("X-CSRF-Token: " + Connection.GetConnectionProperty("_sapcsrftoken") + "\r\n");
+          }
+
+          condition = contentType.Equals("application/atom+xml");
+          if (condition) {
+            batch.vQ("accept: application/atom+xml,application/atomsvc+xml,application/xml\r\n");
+          } else {
+            batch.vQ("accept: application/json\r\n");
+          }
+
+          condition = UseETags;
+          if (condition) {
+            batch.vQ(StringHelper.GD(etag) ? "If-Match: *\r\n" : "If-Match: " + etag + "\r\n");
+          }
+          condition = UseIdUrl;
+          if (!(condition)) {
+            NameValueStore idents = new NameValueStore();
+            KeyEnumerator keys = aliasMap.b();
+            while (keys.Dn()) {
+              string key = (string)keys.DS();
+              string columnName = aliasMap.e(key);
+              idents.s(columnName, row.Dk(columnName));
+            }
+            batchArray.Add(idents);
+          } else {
+            NameValueStore idents = new NameValueStore();
+            idents.s("Id", entityPath);
+            batchArray.Add(idents);
+
+          }
+          string payload = this.SerializeEntity(result[i], contentType, version, connectionBuilder, dictionary, aliasMap, keyArr, "", "update");
+
+          condition = StringHelper.GD(payload) || !contentType.Contains("xml");
+          if (!condition) {
+            payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
+          }
+          batch.vQ("Content-Length: " + StringHelper.WE(payload).Length + "\r\n");
+          batch.vQ("\r\n" + payload + "\r\n\r\n");
+        }
+      }
+
+      batch.vQ("--changeset_" + changesetId + "--\r\n\r\n");
+      batch.vQ("--batch_" + batchId + "--\r\n");
+
+      //Send the batch request
+      RequestData.AI("", batchId);
+      RequestData.AI("postdata", batch.ToString());
+      RequestData.AI("continueonerror", Connection.GetConnectionProperty("ContinueOnError"));
+      AddODataVersionHeader(RequestData);
+      RequestData.AI("parentType", "Singleton");
+      BuilderState[] results = args.Ln(new ResetOperation(), RequestData);
+      EvdeFen.Sql.ColumnInfo[] identColumns = null;
+      string[] identcolumnnames = null;
+      condition = !UseIdUrl;
+      if (condition) {
+        identColumns = new EvdeFen.Sql.ColumnInfo[aliasMap.q()];
+        identcolumnnames = new string[aliasMap.q()];
+
+        KeyEnumerator cEnum = aliasMap.b();
+        int index = 0;
+        while (cEnum.Dn()) {
+          string key = (string)cEnum.DS();
+          identcolumnnames[index] = key;
+          identColumns[index++] = new EvdeFen.Sql.ColumnInfo(aliasMap.e(key), 16, 255);
+        }
+      } else {
+        identColumns = new EvdeFen.Sql.ColumnInfo[1];
+        identcolumnnames = new string[1];
+        identColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", 16, 2000);
+        identcolumnnames[0] = "id";
+      }
+      try {
+        connectionInfo.d("LastResultInfo");
+        connectionInfo.q(identColumns);
+      } catch (Exception ex) {
+        throw new ClientException(ErrorFormatter.X(ex));
+      }
+      for (int i = 0; i < results.Length; i++) {
+        NameValueStore idents = (NameValueStore)batchArray.vJ(i);
+        BuilderState resultRow = Context.Qo();
+        BuilderState response = results[i];
+        String errorMessage = response.Dk("error_message");
+        resultRow.AI("ErrorMessage", errorMessage);
+        resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
+        for (int index = 0; index < identcolumnnames.Length; index++) {
+          if (!StringHelper.GD(identcolumnnames[index])) {
+            resultRow.AI(identcolumnnames[index], (string)idents.r(identcolumnnames[index]));
+          }
+        }
+        try {
+          connectionInfo.b("LastResultInfo", resultRow);
+        } catch (Exception ex) {
+          throw new CompileException("", ErrorFormatter.X(ex));
+        }
+      }
+
+      try {
+        connectionInfo.d(sourceTblName);
+      } catch (Exception ex) {
+        throw new CompileException("", ErrorFormatter.X(ex));
+      }
+    }
+
+    public string GetInfoXml() {
+      CamlStringBuilder info = new CamlStringBuilder();
+      info.vQ("<mirorel:info                     " +
+          "desc='Searches for an entity in QuickBooks given an object type and entity name.'>");
+      info.vQ("<input name='*'               " +
+          "desc='Inputs may vary for various operations.' />");
+      info.vQ("<output name='id'             " +
+          "desc='Id of the returned entity.' />");
+      info.vQ("<output name='*'              " +
+          "desc='Entities may be returned with many values.' />");
+      info.vQ("</mirorel:info>");
+      return info.ToString();
+    }
+    internal StringDictionary<string, EvdeFen.Sql.ColumnInfo> ColumnMap = new StringDictionary<string, EvdeFen.Sql.ColumnInfo>();
+    protected internal string EntityKind = "";
+    protected internal string EntitySetName = "";
+    protected internal string HttpMethod = "";
+  }
+}

@@ -1,0 +1,35 @@
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// LastResultInformationOperation
+	/// </summary>
+	internal sealed class PassThroughCommand : CachedCommand
+	{
+		/// <summary>
+		/// BindTable
+		/// </summary>
+		protected internal override void EM()
+		{
+			// nothing
+		}
+		/// <summary>
+		/// GetResultSet
+		/// </summary>
+		protected internal override IResultSet EB()
+		{
+			IResultSet result = ExecuteDefault();
+			return result;
+		}
+		/// <summary>
+		/// ReadResultSetForLastResultInformationData
+		/// </summary>
+		protected internal override IResultSet TransformResult(IResultSet resultSet)
+		{
+			// The result set passes through unchanged.
+			IResultSet result = resultSet;
+			return result;
+		}
+	}
+}

@@ -1,0 +1,9 @@
+namespace ODataProvider
+{
+    /// <summary>
+    /// Declares no members.
+    /// </summary>
+    internal class ProcedureHelpers
+    {
+    }
+}

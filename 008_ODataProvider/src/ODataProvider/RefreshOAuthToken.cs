@@ -1,0 +1,66 @@
+using System;
+
+namespace ODataProvider {
+/// <summary>
+/// Exchanges the stored refresh token for new tokens against the realm-specific token endpoint and
+/// saves the result.
+/// </summary>
+internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
+  public void Execute(CommandArguments args) {
+    String host;
+    OAuthContext auth;
+    NameValueStore parameters;
+    String authorizationHeader;
+    BatchWriter writer;
+    auth = OAuthAuthorizeAction.BuildAuthorization(args);
+    try {
+      auth.SetGrantType("refresh");
+      host = OAuthAuthorizeAction.ExtractHost(args.DL("siteURL"));
+      String realm = OAuthAuthorizeAction.ExtractRealm(args,args.DL("siteURL"));
+      // Host and realm are both checked before use, since each is built into the token URL and the
+      // parameters.
+      if (StringHelper.GD(host)) {
+        throw new CompileException("SharePoint Exception","Retrieving SharePoint host name failed.");
+      }
+      if (StringHelper.GD(realm)) {
+        throw new CompileException("SharePoint Exception","Retrieving SharePoint realm failed.");
+      }
+      auth.SetAccessTokenUrl(StringHelper.Uo(OAuthAuthorizeAction.AuthorizeUrlTemplate,new string[] { realm }));
+    {
+      parameters = new NameValueStore();
+      // Both client_id and resource carry the "@realm" suffix, e.g. client "abc@r1" and resource
+      // ".../host@r1".
+      parameters.s("client_id", args.DL("client_id")+"@"+realm);
+      parameters.s("resource",""+OAuthAuthorizeAction.SharePointResourceId+"/"+host+"@"+realm);
+    }
+      auth.SetExtraParameters(parameters);
+      auth.SetRefreshToken(args.DL("oauthrefreshtoken"));
+      OAuthFlow.DispatchTokenRequest(auth,args,true,0);
+      // Tokens are saved only after the request succeeds.
+      OAuthAuthorizeAction.SaveTokens(args,auth);
+    } catch (CompileException e) {
+      // On failure, a second request is attempted with the authorization header. If that also
+      // throws, the original exception is rethrown.
+      try {
+        authorizationHeader = auth.GetAuthorizationHeader();
+        writer = new BatchWriter(args);
+        writer.Z(this);
+        writer.m(authorizationHeader);
+      } catch (Exception) {
+        throw e;
+      }
+    }
+  } // Execute
+  public void ThrowError(CommandArguments args) {
+    string message = args.Qk().Dk("message");
+    throw ErrorMessages.CreateError("500",message);
+  } // ThrowError
+  public void OnResponse(ValueList<BuilderState> response) {
+  } // OnResponse
+
+  public string GetDescription() {
+    string t = "";
+    return t;
+  }
+} // RefreshOAuthToken
+} // ODataProvider

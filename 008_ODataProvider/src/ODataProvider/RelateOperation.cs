@@ -1,0 +1,23 @@
+using System;
+
+
+namespace ODataProvider
+{
+    internal class RelateOperation : OperationBase, ConnectionCommandBase 
+    {
+
+        public void Execute(CommandArguments args)
+        {
+            this.helper = new ODataService(args);
+            this.ApplyCommonSettings(args);
+            this.helper.DeleteLink(args.DL("sourceid"), args.DL("destinationid"));
+        }
+
+        public String Describe()
+		{
+		String a = "";
+		return a;
+		}
+
+    }
+}

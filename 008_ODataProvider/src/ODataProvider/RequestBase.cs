@@ -1,0 +1,633 @@
+using System;
+using System.IO;
+
+// It's too much trouble figuring out how to turn off warnings for individual warnings in .NET,
+// so we're just going to turn them off all together here.
+#pragma warning disable 108 //hides inherited member
+#pragma warning disable 109 //does not hide inherited member
+#pragma warning disable 162 //unreachable code
+#pragma warning disable 219 //assigned but never used
+#pragma warning disable 414 //assigned but never used
+#pragma warning disable 168 //assigned but never used
+
+    namespace ODataProvider
+    {
+
+internal abstract class RequestBase : ProtocolBase
+	{
+		protected internal CommandArguments Parameters;
+		protected internal abstract void PrepareRequest();
+		public abstract void SetHeader(string name, string value);
+		public abstract string GetRawResponse();
+		public abstract string GetErrorText();
+		public abstract int GetStatusCode();
+		public abstract string ReadContentType();
+		public abstract string ReadText();
+		public abstract byte[] ReadBytes();
+		public abstract Stream OpenStream();
+		protected internal string Url = null;
+		protected internal NameValueStore Headers = new NameValueStore();
+		protected internal string[] HeaderNames = null;
+		protected internal string[] HeaderValues = null;
+		protected internal string[] InternalConfig = null;
+		protected internal string User = null;
+		protected internal string Password = null;
+		protected internal string DefaultValue = "";
+		protected internal string KerberosSpn = "";
+		protected internal string KerberosRealm = "";
+		protected internal string KerberosKdc = "";
+		protected internal string ProxyServer = null;
+		protected internal string ProxyAuto = "false";
+		protected internal int ProxyPort = -1;
+		protected internal string ProxyUser = null;
+		protected internal string ProxyPassword = null;
+		protected internal string ProxyDefault = null;
+		protected internal string ProxyAuthToken = null;
+		protected internal string ProxySslType = "auto";
+		protected internal string FirewallServer = null;
+		protected internal int FirewallPort = -1;
+		protected internal string FirewallUser = null;
+		protected internal string FirewallPassword = null;
+		protected internal string FirewallType = null;
+		protected internal NameValueStore Cookies = new NameValueStore();
+		protected internal int Timeout = 60;
+		protected internal string ContentType = null;
+		protected internal string Data = null;
+		protected internal string IfModifiedSince = null;
+		protected internal string Method = null;
+		protected internal string CacheControl = null;
+		protected internal byte[] RawBody = null;
+		protected internal bool FollowRedirects = true;
+		protected internal NameValueStore ResponseHeaders = new NameValueStore();
+		protected internal NameValueStore ExtraHeaders = new NameValueStore();
+		protected internal byte[] ResponseBytes = new byte[0];
+		protected internal byte[] ResponseContent = new byte[0];
+		protected internal NameValueStore FormFields = new NameValueStore();
+		protected internal string ContentEncoding = null;
+		protected internal byte[] UploadData = null;
+		protected internal string HttpVersion = "1.1";
+		protected internal string EncodingType = "URL";
+		protected internal string RecordToFile = null;
+		protected internal bool Enabled = true;
+		protected internal string Charset = "utf-8";
+		protected internal string Referer = null;
+		protected internal string Accept = "";
+		protected internal string AcceptLanguage = "";
+		protected internal string Authorization = null;
+		protected internal IHeaderSink Callback = null;
+		protected internal string LogFile = null;
+		protected internal int Verbosity = 1;
+		protected internal string ConnectionId = null;
+		protected internal string CertificatePath = null;
+		protected internal bool UseManagedSecurityApi = false;
+		public RequestBase() { }
+		public RequestBase(CommandArguments args)
+		{
+			Parameters = args;
+			this.Configure(args);
+		}
+		protected internal string BuildQueryString(NameValueStore values)
+		{
+			CamlStringBuilder builder = new CamlStringBuilder();
+			KeyEnumerator keys = values.i();
+			string result;
+			while (keys.Dn())
+			{
+				string key = (string)keys.DS();
+				if (builder.X() > 0)
+				{
+					builder.vQ("&");
+				}
+				builder.vQ(key);
+				builder.vQ("=");
+				builder.vQ(StringHelper.GI((string)values.r(key)));
+			}
+			result = builder.ToString();
+			return result;
+		}
+		protected internal void Configure(CommandArguments args)
+		{
+			Parameters = args;
+			Url = args.DL("url");
+			if (Url != null)
+			{
+				// Only http and https urls are accepted.
+				if (!Url.ToLower().StartsWith("http://") && !Url.ToLower().StartsWith("https://"))
+					throw (ErrorFactory.r("HttpException", "The url must begin with http:// or https://"));
+			}
+			User = args.DL("user");
+			Password = args.DL("password");
+			DefaultValue = args.DL("");
+			KerberosSpn = args.DL("kerberosspn");
+			KerberosRealm = args.DL("kerberosrealm");
+			KerberosKdc = args.DL("kerberoskdc");
+			string[] cookieKeys = Parameters.Qt().Do("cookie:*");
+			if (cookieKeys != null)
+			{
+				for (int index = 0; index < cookieKeys.Length; index++)
+				{
+					string key = cookieKeys[index];
+					this.Cookies.s(TextHelper.a(key, 7), Parameters.DL(key));
+				}
+			}
+			if (args.DE("internalconfig") > 0)
+			{
+				int configCount = args.Qt().DM("internalconfig");
+				InternalConfig = new string[configCount];
+				for (int index = 0; index < configCount; index++)
+				{
+					InternalConfig[index] = args.LQ("internalconfig", index);
+				}
+			}
+			RecordToFile = args.DL("recordtofile");
+			if (args.DE("header:name") > 0)
+			{
+				int nameCount = args.Qt().DM("header:name");
+				int valueCount = args.DE("header:value");
+				if (nameCount != valueCount)
+				{
+					throw new ClientException("Mismatch between header:name and header:value parameters");
+				}
+				HeaderNames = new string[nameCount];
+				HeaderValues = new string[valueCount];
+				for (int index = 0; index < nameCount; index++)
+				{
+					string name = args.LQ("header:name", index);
+					string value = args.LQ("header:value", index);
+					HeaderNames[index] = name;
+					HeaderValues[index] = value;
+					Headers.s(name, value);
+				}
+			}
+			string timeout = args.DL("timeout");
+			if (!StringHelper.GD(timeout))
+			{
+				this.Timeout = StringHelper.e(args, "timeout", "http");
+			}
+			ProxyServer = args.DL("proxy_server");
+			ProxyAuto = args.DL("proxy_auto");
+			if (StringHelper.GD(ProxyAuto))
+			{
+				ProxyAuto = "false";
+			}
+			else
+			{
+				ProxyAuto = ProxyAuto.ToLower();
+			}
+			if (StringHelper.GD(ProxyServer) || ProxyAuto.Equals("true")) { }
+			else
+			{
+				this.ProxyPort = StringHelper.e(args, "proxy_port", "http");
+				ProxyUser = args.DL("proxy_user");
+				ProxyPassword = args.DL("proxy_password");
+				ProxyAuthToken = args.DL("proxy_authtoken");
+				ProxyDefault = args.DL("");
+				string sslType = args.DL("proxy_ssltype");
+				if (sslType != null)
+				{
+					ProxySslType = sslType;
+				}
+			}
+			string firewallServer = args.DL("firewall_server");
+			this.SetFirewallServer(firewallServer);
+			if (!StringHelper.GD(firewallServer))
+			{
+				this.SetFirewallPort(StringHelper.e(args, "firewall_port", "http"));
+				SetFirewallUser(args.DL("firewall_user"));
+				this.SetFirewallPassword(args.DL("firewall_password"));
+				this.SetFirewallType(args.DL("firewall_type"));
+			}
+			Method = args.DL("method");
+			string followRedirects = args.DL("followredirects");
+			if (StringHelper.GD(followRedirects))
+			{
+				FollowRedirects = true;
+			}
+			else
+			{
+				FollowRedirects = BooleanParser.e(args.DL("followredirects"));
+			}
+			IfModifiedSince = args.DL("ifmodifiedsince");
+			ContentType = args.DL("contenttype");
+			this.SetBody(args.DL("data"));
+			SetHttpVersion(args.DL(""));
+			EncodingType = args.DL("enctype");
+			if (StringHelper.GD(EncodingType))
+			{
+				EncodingType = "URL";
+			}
+			string referer = args.DL("referer");
+			if (!StringHelper.GD(referer))
+			{
+				Referer = referer;
+			}
+			string charset = args.DL("charset");
+			if (!StringHelper.GD(charset))
+			{
+				Charset = charset;
+			}
+			if (!StringHelper.GD(args.DL("verbosity")))
+			{
+				LogFile = args.DL("logfile");
+				Verbosity = StringHelper.ss(args.DL("verbosity"), 1);
+				ConnectionId = args.DL("connectionid");
+			}
+			UseManagedSecurityApi = StringHelper.sh(args.DL("UseManagedSecurityAPI"), false);
+		}
+		public void AddFormField(string name, string value)
+		{
+			FormFields.s(name, value);
+		}
+		public void SetCallback(IHeaderSink sink)
+		{
+			Callback = sink;
+		}
+		public void AddHeader(string name, string value)
+		{
+			Headers.s(name, value);
+		}
+		public string Get()
+		{
+			Method = "get";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Get(string url)
+		{
+			Url = url;
+			Method = "get";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Post()
+		{
+			Method = "post";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Post(string url)
+		{
+			Url = url;
+			Method = "post";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Put()
+		{
+			Method = "put";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Put(string url)
+		{
+			Url = url;
+			Method = "put";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Delete()
+		{
+			Method = "delete";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Delete(string url)
+		{
+			Url = url;
+			Method = "delete";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Head()
+		{
+			Method = "head";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Head(string url)
+		{
+			Url = url;
+			Method = "head";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public string Upload(string url)
+		{
+			Url = url;
+			Method = "upload";
+			this.PrepareRequest();
+			string response = ReadText();
+			return response;
+		}
+		public void Reset()
+		{
+			Headers = new NameValueStore();
+			HeaderNames = null;
+			HeaderValues = null;
+			this.Cookies = new NameValueStore();
+			Data = null;
+			FormFields = new NameValueStore();
+		}
+		public NameValueStore GetResponseHeaders()
+		{
+			NameValueStore value = ResponseHeaders;
+			return value;
+		}
+		public NameValueStore GetExtraHeaders()
+		{
+			NameValueStore value = ExtraHeaders;
+			return value;
+		}
+		public string GetAccept()
+		{
+			string value = Accept;
+			return value;
+		}
+		public string GetAcceptLanguage()
+		{
+			string value = AcceptLanguage;
+			return value;
+		}
+		public string GetHttpVersion()
+		{
+			string value = HttpVersion;
+			return value;
+		}
+		public void SetHttpVersion(string value)
+		{
+			if (value == null)
+			{
+				HttpVersion = "1.1";
+			}
+			else if (value.Equals("1.0") || value.Equals("1"))
+			{
+				HttpVersion = "1.0";
+			}
+			else if (value.Equals("1.1"))
+			{
+				HttpVersion = "1.1";
+			}
+			else
+			{
+				throw new ClientException("Unknown HTTP Protocol version: " + value);
+			}
+		}
+		public string GetUrl()
+		{
+			string value = Url;
+			return value;
+		}
+		public void SetUrl(string value)
+		{
+			Url = value;
+		}
+		public void SetHeaders(NameValueStore value)
+		{
+			Headers = value;
+		}
+		public NameValueStore GetHeaders()
+		{
+			NameValueStore value = Headers;
+			return value;
+		}
+		public string GetUser()
+		{
+			string value = User;
+			return value;
+		}
+		public void SetUser(string value)
+		{
+			User = value;
+		}
+		public string GetPassword()
+		{
+			string value = Password;
+			return value;
+		}
+		public void SetPassword(string value)
+		{
+			Password = value;
+		}
+		public string GetDefaultValue()
+		{
+			string value = DefaultValue;
+			return value;
+		}
+		public void SetDefaultValue(string value)
+		{
+			DefaultValue = value;
+		}
+		public string GetProxyServer()
+		{
+			string value = ProxyServer;
+			return value;
+		}
+		public void SetProxyServer(string value)
+		{
+			ProxyServer = value;
+		}
+		public void SetProxyPort(int value)
+		{
+			this.ProxyPort = value;
+		}
+		public int GetProxyPort()
+		{
+			int value = this.ProxyPort;
+			return value;
+		}
+		public void SetProxyUser(string value)
+		{
+			ProxyUser = value;
+		}
+		public string GetProxyUser()
+		{
+			string value = ProxyUser;
+			return value;
+		}
+		public void SetProxyPassword(string value)
+		{
+			ProxyPassword = value;
+		}
+		public string GetProxyPassword()
+		{
+			string value = ProxyPassword;
+			return value;
+		}
+		public void SetProxyDefault(string value)
+		{
+			ProxyDefault = value;
+		}
+		public string GetProxyDefault()
+		{
+			string value = ProxyDefault;
+			return value;
+		}
+		public void SetProxyAuthToken(string value)
+		{
+			ProxyAuthToken = value;
+		}
+		public string GetProxyAuthToken()
+		{
+			string value = ProxyAuthToken;
+			return value;
+		}
+		public void SetProxySslType(string value)
+		{
+			ProxySslType = value;
+		}
+		public string GetProxySslType()
+		{
+			string value = ProxySslType;
+			return value;
+		}
+		public void SetFirewallServer(string value)
+		{
+			FirewallServer = value;
+		}
+		public string GetFirewallServer()
+		{
+			string value = FirewallServer;
+			return value;
+		}
+		public void SetFirewallPort(int value)
+		{
+			FirewallPort = value;
+		}
+		public int GetFirewallPort()
+		{
+			int value = FirewallPort;
+			return value;
+		}
+		public void SetFirewallUser(string value)
+		{
+			FirewallUser = value;
+		}
+		public string GetFirewallUser()
+		{
+			string value = FirewallUser;
+			return value;
+		}
+		public void SetFirewallPassword(string value)
+		{
+			FirewallPassword = value;
+		}
+		public string GetFirewallPassword()
+		{
+			string value = FirewallPassword;
+			return value;
+		}
+		public string GetFirewallType()
+		{
+			string value = FirewallType;
+			return value;
+		}
+		public void SetFirewallType(string value)
+		{
+			FirewallType = value;
+		}
+		public NameValueStore GetCookies()
+		{
+			NameValueStore value = this.Cookies;
+			return value;
+		}
+		public void SetCookies(NameValueStore value)
+		{
+			this.Cookies = value;
+		}
+		public void AddCookie(string name, string value)
+		{
+			this.Cookies.s(name, value);
+		}
+		public int GetTimeout()
+		{
+			int value = this.Timeout;
+			return value;
+		}
+		public void SetTimeout(int value)
+		{
+			this.Timeout = value;
+		}
+		public string GetContentType()
+		{
+			string value = ContentType;
+			return value;
+		}
+		public void SetContentType(string value)
+		{
+			ContentType = value;
+		}
+		public string GetData()
+		{
+			string value = Data;
+			return value;
+		}
+		public void SetData(string value)
+		{
+			this.SetBody(value);
+		}
+		public string GetBody()
+		{
+			string body;
+			if ((Data != null && !Data.Equals("")) || !(FormFields.e() > 0))
+			{
+				body = Data;
+			}
+			else
+			{
+				body = BuildQueryString(FormFields);
+			}
+			return body;
+		}
+		public void SetBody(string value)
+		{
+			if (!StringHelper.GD(value))
+			{
+				if (value.StartsWith("file://"))
+				{
+					Data = StringHelper.s(TextHelper.a(value, "file://".Length));
+				}
+				else
+				{
+					Data = value;
+				}
+			}
+		}
+		public void SetIfModifiedSince(string value)
+		{
+			IfModifiedSince = value;
+		}
+		public string GetIfModifiedSince()
+		{
+			string value = IfModifiedSince;
+			return value;
+		}
+		public bool GetFollowRedirects()
+		{
+			bool value = FollowRedirects;
+			return value;
+		}
+		public void SetFollowRedirects(bool value)
+		{
+			FollowRedirects = value;
+		}
+		public string GetReferer()
+		{
+			string value = Referer;
+			return value;
+		}
+		public void SetReferer(string value)
+		{
+			Referer = value;
+		}
+	}
+}

@@ -1,0 +1,16 @@
+using System.Data.Common;
+using EvdeFen.Sql;
+using EvdeFen;
+
+namespace ODataProvider {
+  class ServiceUpdateHandler: ODataUpdateHandler, ConnectionCommandBase {
+    public void Process(CommandArguments args) {
+      Initialize(args);
+      UseIdUrl = false;
+      SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
+
+      RequestData.AI("url", ServiceUrl + "_api");
+      this.ExecuteUpdate(args);
+    }
+  }
+}

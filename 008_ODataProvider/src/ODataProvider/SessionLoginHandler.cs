@@ -1,0 +1,39 @@
+using System;
+
+
+namespace ODataProvider
+{
+	internal class SessionLoginHandler : JsonRequestSender, ConnectionCommandBase
+	{
+		public new void Execute(CommandArguments sm)
+		{
+			string url = sm.DL("url");
+			if (url != null && !url.EndsWith("/"))
+				url += "/";
+
+			url += "Login";
+
+			string[] loginValues = new string[] { sm.DL("companydb"), sm.DL("user"), sm.DL("password") };
+			this.SendRequest(sm, "{" + StringHelper.Uo("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", loginValues) + "}", "POST", url, null, false, true);
+
+
+			CamlStringBuilder cookies = new CamlStringBuilder();
+			NameValueStore ResponseHeaders = this.Sender.GetCookies();
+			KeyEnumerator keyiter = ResponseHeaders.i();
+			while (keyiter.Dn())
+			{
+				string responseheaderkey = (string)keyiter.DS();
+				cookies.vQ(cookies.X() > 0 ? "\r\n" : "").vQ(responseheaderkey + @"=" + ResponseHeaders.r(responseheaderkey));
+			}
+
+			sm.LD("cookies", cookies.ToString());
+			sm.Qy();
+		}
+
+		public new string GetResponseBody()
+		{
+			string ret = "";
+			return ret;
+		}
+	}
+}

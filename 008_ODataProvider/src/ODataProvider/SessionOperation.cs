@@ -1,0 +1,29 @@
+using System;
+
+
+namespace ODataProvider
+{
+    internal class SessionOperation : OperationBase, ConnectionCommandBase 
+    {
+
+        public void Execute(CommandArguments args)
+        {
+            this.helper = new ODataService(args);
+            this.ApplyCommonSettings(args);
+            this.helper.LoadMetadata(true);
+        }
+
+        public QueryNode GetSession()
+        {
+            QueryNode node = (helper != null) ? helper.GetMetadata() : null;
+            return node;
+        }
+
+        public String Describe()
+		{
+		String a = "";
+		return a;
+		}
+
+    }
+}

@@ -1,0 +1,62 @@
+namespace ODataProvider {
+  /// <summary>
+  /// Lists the service's lists as tables. Rows are collected first and emitted only after the whole
+  /// feed has been read.
+  /// </summary>
+  internal class SharePointListLister : ODataEntityLister, ConnectionCommandBase {
+    private ValueList<BuilderState> lists;
+
+    public void Execute(CommandArguments args) {
+      Initialize(args);
+      UseIdUrl = false;
+      SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
+      RequestData.AI("url", ServiceUrl + "_api");
+
+      lists = new ValueList<BuilderState>();
+      RequestData.AI("url", ServiceUrl + "_api/lists");
+      RequestData.AI("repeatElementXPath", "/feed/entry/");
+      // The request calls RegisterEntity for each entry, which fills the lists collection.
+      Context.UE(new HttpRequestExecutor(), RequestData, this);
+
+      using (ColumnEnumerator<BuilderState> enumerator = lists.b()) {
+        while (enumerator.MoveNext()) {
+          BuilderState list = enumerator.Current;
+          string title = list.Dk("content_properties_title");
+          string entity = list.Dk("content_properties_ListItemEntityTypeFullName");
+          // Removes the "SP.Data." prefix from the item entity type name, so
+          // "SP.Data.TasksListItem" becomes "TasksListItem".
+          if (StringHelper.u(entity, "SP.Data.", true)) {
+            entity = StringHelper.jk(entity, "SP.Data.", "");
+          }
+          string href = ServiceUrl + "_api/" + list.Dk("link@href") + "/Items";
+          AddListTable(args, title, href, "EntitySet", entity, list.Dk("content_properties_EntityTypeName"), list.Dk("content_properties_ItemCount"));
+        }
+      }
+    }
+
+    /// <summary>
+    /// Only collects rows here. The base registration is not run, so no table output happens during
+    /// the request.
+    /// </summary>
+    public override void RegisterEntity(BuilderState row) {
+      lists.Add(row);
+    }
+
+    private void AddListTable(CommandArguments args, string tableName, string href, string kind, string entity, string entityTypeName, string itemCount) {
+      args.LD("TableName", tableName);
+      args.LD("other:TableRealName", tableName);
+      args.LD("other:TableHref", href);
+      args.LD("other:TableKind", kind);
+      args.LD("entity", entity);
+      args.LD("other:entitytypename", entityTypeName);
+      args.LD("other:itemcount", itemCount);
+      args.LD("other:islist", "true");
+      args.Qy();
+    }
+
+    public string Describe() {
+      string result = "";
+      return result;
+    }
+  }
+}

@@ -1,0 +1,32 @@
+namespace ODataProvider {
+  /// <summary>
+  /// Emits a fixed set of site-level tables. The entity values must match the entity keys used by
+  /// the table cache.
+  /// </summary>
+  internal class SharePointSiteTables : NavigationViewLister, ConnectionCommandBase {
+    public void Execute(CommandArguments args) {
+      Initialize(args);
+      SsoAuthenticator.ConfigureSsoCookie(Connection, args, RequestData);
+      RequestData.AI("url", ServiceUrl + "_api");
+      AddTable(args, "Groups", ServiceUrl + "_api/web/SiteGroups", "EntitySet", "Groups1");
+      AddTable(args, "Users", ServiceUrl + "_api/web/SiteUsers", "EntitySet", "Users1");
+      AddTable(args, "Roles", ServiceUrl + "_api/web/RoleDefinitions", "EntitySet", "RoleDefinitions");
+      AddTable(args, "Files", ServiceUrl + "_api/files", "EntitySet", "Files");
+      AddTable(args, "Lists", ServiceUrl + "_api/web/Lists", "EntitySet", "Lists");
+    }
+
+    private void AddTable(CommandArguments args, string tableName, string href, string kind, string entity) {
+      args.LD("TableName", tableName);
+      args.LD("other:TableRealName", tableName);
+      args.LD("other:TableHref", href);
+      args.LD("other:TableKind", kind);
+      args.LD("entity", entity);
+      args.Qy();
+    }
+
+    public string Describe() {
+      string result = null;
+      return result;
+    }
+  }
+}

@@ -1,0 +1,100 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ODataProvider{
+	internal class SiteFileDownloadOperation : FileDownloadOperation
+	{
+		public override void PrepareRequest(){
+			string[] n = RequiredInputs;
+			
+			for (int i = 0; i < n.Length; i++)
+			{
+				string text = n[i];
+				bool flag = StringHelper.GD(request.DL(text));
+				if (flag)
+				{
+					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]
+					{
+						text
+					});
+				}
+			}
+
+			fileName = request.DL("file");
+			string b = TrimTrailingSlash(request.DL("url"));
+			this.remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			{
+				b,
+				StringHelper.Gm(this.GetSitePath(b) + this.GetRelativePath(request.DL("remotefile"), b))
+			});
+		}
+
+		private static readonly string UrlFormat = "{0}/_api/web/GetFileByServerRelativeUrl('{1}')/$value";
+
+		public static string[] RequiredInputs = new string[]
+		{
+			"file",
+			"remotefile"
+		};
+
+		private string GetSitePath(string a)
+		{
+			bool flag = StringHelper.jW(a, "/sites/", true);
+			string result;
+			if (flag)
+			{
+				string[] array = StringHelper.je(a, true, "/");
+				string text = array[array.Length - 1];
+				result = "/sites/" + text;
+			}
+			else
+			{
+				result = "";
+			}
+
+			return result;
+		}
+
+		private string GetRelativePath(string a, string b)
+		{
+			string text = a;
+			bool flag = !StringHelper.u(a, LK.Uo.u, true) && !StringHelper.u(a, "\\", true);
+			string result;
+			if (!flag)
+			{
+				flag = StringHelper.jW(a, "/Lists", true);
+				if (flag)
+				{
+					text = a.ToLower().Substring(a.ToLower().IndexOf("/lists"));
+				}
+				else
+				{
+					flag = StringHelper.jW(a, b, true);
+					if (flag)
+					{
+						text = StringHelper.jk(a.ToLower(), b.ToLower(), "");
+					}
+					else
+					{
+						throw ErrorMessages.CreateError("DownloadAttachment", "Please provide correct input for {0}.", new object[]
+						{
+							"RemoteFile"
+						});
+					}
+				}
+			}
+			else
+			{
+				text = StringHelper.jk(text, "\\", "/");
+				flag = StringHelper.u(text, "/", false);
+				if (!flag)
+				{
+					text = "/" + text;
+				}
+			}
+
+			result = text;
+			return result;
+		}
+	}
+}

@@ -1,0 +1,105 @@
+namespace ODataProvider {
+    using System;
+    using System.Data.CData.Sql;
+    
+    abstract class SubQueryBuilder<T> : Cto<T> {
+        private ValueList<CtQ<T>> details = new ValueList<CtQ<T>>();
+        private SqlStatement statement;
+        private T weAreA;
+        
+        protected abstract void ApplyToStatement(int analysisLevel, BindContext ctxBlock);
+
+        protected SubQueryBuilder(T weAreA, SqlStatement query, CtQ<T> cte) : base(cte) {
+            this.statement = query;
+            this.weAreA = weAreA;
+        }
+        
+        private SqlTable GetOwnTable() {
+            SqlTable tempQuery = GetTableOf(GetStatement());
+            return tempQuery;
+        }
+        
+        protected T GetOwner() {
+            T result = weAreA;
+            return result;
+        }
+        
+        public ValueList<CtQ<T>> GetChildBuilders() {
+            ValueList<CtQ<T>> result = details;
+            return result;
+        }
+        
+        public SqlStatement GetStatement() {
+            SqlStatement result = statement;
+            return result;
+        }
+        
+        /// <summary>
+        /// Counts how many parents lie above this builder; the root is depth 0.
+        /// </summary>
+        protected int CountDepth() {
+            int result = 0;
+            CtQ<T> p = Ip();
+            while (p != null) {
+                p = p.Ip();
+                result++;
+            }
+            return result;
+        }
+        
+        protected void SafeClearChildren() {
+            try {
+                ClearChildren(details);
+            } catch (Exception) {}
+        }
+        
+        protected virtual void ClearChildren(ValueList<CtQ<T>> collectDestroyables) {
+            collectDestroyables.Clear();
+        }
+        
+        protected override void Visit<TResult>(Chk<TResult, T> o) {
+            // The children are visited before this builder.
+            foreach (CtQ<T> node in GetChildBuilders()) {
+                node.IR(o);
+            }
+            o.EH(this, GetOwner());
+        }
+
+        public void BuildStatement(BindContext ctx) {
+            CollectTables(ctx);
+            ApplyToChildren(0, ctx);
+            ctx.IL(true);
+        }
+        
+        public void CollectTables(BindContext ctx) {
+            ValueList<SqlTable> result = CollectTableList(ctx, GetStatement());
+            ctx.go(CountDepth(), result);
+        }
+
+        /// <summary>
+        /// The deepest children are applied first, each one level deeper, and this builder applies
+        /// last.
+        /// </summary>
+        private void ApplyToChildren(int analysisLevel, BindContext ctxBlock) {
+            foreach (CtQ<T> node in GetChildBuilders()) {
+                bool typeCheck = (node is SubQueryBuilder<T>);
+                if (typeCheck)
+                    ((SubQueryBuilder<T>) node).ApplyToChildren(analysisLevel + 1, ctxBlock);
+            }
+            ApplyToStatement(analysisLevel, ctxBlock);
+        }
+        
+        protected virtual ValueList<SqlTable> CollectTableList(BindContext ctx, SqlStatement stmt) {
+            ValueList<SqlTable> result = new ValueList<SqlTable>();
+            SqlTable s = GetOwnTable();
+            if (s != null)
+                result.Add(s);
+            return result;
+        }
+
+        protected virtual SqlTable GetTableOf(SqlStatement query) {
+            SqlTable result = query.GetTable();
+            return result;
+        }
+    }
+}

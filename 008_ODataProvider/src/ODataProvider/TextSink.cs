@@ -1,0 +1,9 @@
+namespace ODataProvider {
+/// <summary>
+/// Empty type; defines no fields or methods here.
+/// </summary>
+internal class TextSink {
+public TextSink(){
+}
+}
+}

@@ -1,0 +1,145 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// Command that changes one column of a list, after checking through callbacks that both the
+	/// list and the column exist.
+	/// </summary>
+	class UpdateListColumn : ConnectionCommandBase, IJsonBulkWriter
+	{
+		/// <summary>
+		/// Set only by the callbacks; they must start false for each run so a missing list or
+		/// column is detected.
+		/// </summary>
+		private bool columnFound = false;
+		private bool listFound = false;
+		private string columnName = "";
+		private string listName = "";
+		internal IOptionWriterGc requestBuilder = null;
+		private CommandArguments context;
+		public void Execute(CommandArguments args)
+		{
+			context = args; requestBuilder = new IOptionWriterGc((IJsonBulkWriter)this);
+			SharePointConnectionBuilder.WriteOptionsGc(args, requestBuilder);
+
+			listName = args.DL("list");
+			columnName = args.DL("ColumnName");
+			// Listing the lists fires WriteBulk for each one, which sets listFound when a title
+			// matches.
+			requestBuilder.u();
+			if (!listFound)
+			{
+				throw ErrorMessages.CreateError("500", "The list {0} was not found.", new string[] { listName });
+			}
+			// Reading the list's columns fires WriteRowBulk for each one, which sets columnFound
+			// on a name match.
+			requestBuilder.Gx(listName);
+			if (!columnFound)
+			{
+				throw ErrorMessages.CreateError("500", "The {0} column is not found.", new string[] { columnName });
+			}
+			if (!StringHelper.GD(args.DL("DisplayName")))
+			{
+				requestBuilder.V(0, args.DL("DisplayName"));
+			}
+			if (!StringHelper.GD(args.DL("DefaultValue")))
+			{
+				requestBuilder.Y(0, args.DL("DefaultValue"));
+			}
+			if (!StringHelper.GD(args.DL("ColumnType")))
+			{
+				requestBuilder.a(0, SharePointConnectionBuilder.MapColumnType(args.DL("ColumnType")));
+			}
+			if (!StringHelper.GD(args.DL("MaxLength")))
+			{
+				// A MaxLength that cannot be parsed falls back to 2000.
+				int maxLength = StringHelper.ss(args.DL("MaxLength"), 2000);
+				requestBuilder.q(0, maxLength);
+			}
+			if (!StringHelper.GD(args.DL("PrimaryKey")))
+			{
+				bool primaryKey = StringHelper.sh(args.DL("PrimaryKey"), false);
+				requestBuilder.u(0, primaryKey);
+			}
+			if (!StringHelper.GD(args.DL("ReadOnly")))
+			{
+				bool readOnly = StringHelper.sh(args.DL("ReadOnly"), false);
+				requestBuilder.W(0, readOnly);
+			}
+			if (!StringHelper.GD(args.DL("Required")))
+			{
+				bool required = StringHelper.sh(args.DL("Required"), false);
+				requestBuilder.G(0, required);
+			}
+			// Changes are staged at index 0 and committed to the list afterwards; the value 2 is
+			// passed through as given.
+			requestBuilder.nE(0, 2);
+			requestBuilder.Gs(listName);
+			args.LD("Result", "Success");
+			args.Qy();
+		}
+		public string GetDescription()
+		{
+			string info = null;
+
+			return info;
+		}
+		/// <summary>
+		/// Called once per column; columns other than the target are passed to the builder with a
+		/// flag showing whether the target was already seen.
+		/// </summary>
+		public void WriteRowBulk(string first, string second, string third, bool flag, string fourth)
+		{
+			if (StringHelper.sN(second, columnName))
+			{
+				columnFound = true;
+			}
+			else
+			{
+				requestBuilder.b(columnFound ? 1 : 0);
+			}
+		}
+		public void WriteRowSet(string first, string second, string third, string fourth, string fifth)
+		{
+		}
+		public void WriteRowCounted(string first, string second, string third, string fourth, int count)
+		{
+		}
+		public void WriteNumberedBulk(int index, string text)
+		{
+
+		}
+		public void WriteBulk(string name, int first, int second, string title, string text1, string text2, string text3, int third, string text4)
+		{
+			if (StringHelper.sN(listName, title))
+			{
+				listFound = true;
+			}
+		}
+		public void WriteBulkFlagged(byte[] data, string first, string second, string third, bool[] accepted)
+		{
+			try
+			{
+				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+			}
+			catch (Exception)
+			{
+
+			}
+		}
+		public void WriteBulkLabel(string text)
+		{
+
+		}
+		public void WriteBulkPair(string first, string second)
+		{
+
+		}
+		public void WriteBulkQuad(string first, string second, string third, string fourth)
+		{
+
+		}
+	}
+
+}

@@ -1,0 +1,174 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// Command that updates one item by ID, or many items when "itemcount" is given; in batch mode
+	/// each item's values come from an input named after its field.
+	/// </summary>
+	class UpdateListItem : ConnectionCommandBase, IJsonStringWriter
+	{
+		private CommandArguments context;
+		public void Execute(CommandArguments args)
+		{
+			// The context is stored first because the certificate callback below reads it while
+			// the request runs.
+			context = args; var request = new IOptionWriterPublic((IJsonStringWriter)this);
+			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
+			if (!StringHelper.b())
+			{
+				StringHelper.UL(args, null);
+				request.Pe("UsePlatformHTTPClient=true");
+			}
+			try
+			{
+				// Setting the list is inside the try so a BatchException here is logged and
+				// rethrown as a ClientException.
+				request.X(args.DL("list"));
+				if (!StringHelper.GD(args.DL("continueonerror")))
+				{
+					request.Pe("ContinueOnError=" + args.DL("continueonerror"));
+				}
+			}
+			catch (BatchException ex)
+			{
+				SharePointConnectionBuilder.LogDiagnosticsWithException(args, request, ex);
+				throw new ClientException(ex);
+			}
+			var nameCount = args.DE("name");
+			var valueCount = args.DE("value");
+			// Each name# needs a matching value#, for example two names with one value fail before
+			// any request is built.
+			if (nameCount != valueCount)
+			{
+				throw ErrorMessages.CreateError("SharePoint Exception", "Your parameter names and values must contain the same number of entries.", new object[0]);
+			}
+
+			try
+			{
+				if (!StringHelper.GD(args.DL("itemcount")))
+				{
+					var itemCount = StringHelper.GR(args.DL("itemcount"));
+					for (var item = 0; item < itemCount; item++)
+					{
+						request.V();
+						// Every batch item gets one slot per "fieldname" entry, so all items share
+						// the same field list.
+						request.c(item, args.DE("fieldname"));
+						for (var field = 0; field < request.i(item); field++)
+						{
+							request.m(item, field);
+							var fieldName = args.LQ("fieldname", field);
+							request.e(item, fieldName);
+							// The value is looked up by the field's name and the item index, so
+							// field "Title" of item 2 reads Title#3 style input at index 2.
+							var value = args.LQ(request.e(item), item);
+							value = !StringHelper.GD(value) ? StringHelper.bW(value) : "";
+							var format = args.LQ("format", field);
+							if (!StringHelper.GD(format))
+							{
+								format = format.ToLower();
+								// An empty datetime value is left empty rather than converted.
+								if (format.Equals("datetime") && !StringHelper.GD(value))
+								{
+									value = SharePointConnectionBuilder.ToIsoDateTime(value);
+								}
+								else
+								{
+									if (format.Equals("boolean"))
+									{
+										// Boolean values become "1" or "0"; unparsable text falls
+										// back to false and so to "0".
+										value = StringHelper.sh(value, false) ? "1" : "0";
+									}
+								}
+							}
+							request.i(item, value);
+						}
+					}
+				}
+				else
+				{
+					request.V();
+					var item = request.q() - 1;
+					// One extra slot holds the ID, which takes slot 0, so value i goes to slot i +
+					// 1.
+					request.c(item, valueCount + 1);
+					request.m(item, 0);
+					request.e(item, "ID");
+					request.i(item, args.DL("itemid"));
+					for (var field = 0; field < valueCount; field++)
+					{
+						var formatted = SharePointConnectionBuilder.FormatValue(args.LQ("value", field), args.LQ("format", field));
+						request.m(item, field + 1);
+						request.e(item, args.LQ("name", field));
+						request.i(item, formatted);
+					}
+				}
+				request.na();
+			}
+			catch (BatchException ex)
+			{
+				SharePointConnectionBuilder.LogDiagnosticsWithException(args, request, ex);
+				// In batch mode an error with code 909 is logged but not thrown, so the remaining
+				// results are still returned; single-item mode always throws.
+				if (StringHelper.GD(args.DL("itemcount")) || ex.G() != 909)
+				{
+					throw new ClientException(ex);
+				}
+			}
+			SharePointConnectionBuilder.LogDiagnostics(args, request);
+			// Single-item mode reports one affected row; batch mode returns the raw SOAP response
+			// instead.
+			if (StringHelper.GD(args.DL("itemcount")))
+			{
+				args.LD("result", "true");
+				args.LD("@affectedrows", "1");
+				args.Lv("Successfully updated items on " + args.DL("list"), null);
+			}
+			else
+			{
+				args.LD("soapresponse", request.Pe("SOAPResponse"));
+				args.Qy();
+			}
+		}
+		public string GetDescription()
+		{
+			var info = "<mirorel:info desc='Updates an item in a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid            desc='The ID of the item to update. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required=true /><input name=name#             desc='The name of the field to update.' /><input name=value#            desc='The new value of the field.' /><input name=format#           desc='The format of the field.' def='String'/><output name=result           desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+			return info;
+		}
+		public void WriteString(string text)
+		{
+
+		}
+		public void WriteNumbered(int index, string text)
+		{
+
+		}
+		public void WriteTriple(int index, string first, string second, string third)
+		{
+
+		}
+		/// <summary>
+		/// Certificate check callback: the filter decides whether the server certificate is
+		/// accepted, and if the filter throws, the earlier decision in accepted[0] stands.
+		/// </summary>
+		public void WritePacked(byte[] data, string first, string second, string third, bool[] accepted)
+		{
+			try
+			{
+				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+			}
+			catch (Exception)
+			{
+
+			}
+		}
+
+		public void WriteTail(string text)
+		{
+
+		}
+	}
+
+}

@@ -1,0 +1,115 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// Command that updates a user; empty inputs leave the user's existing values unchanged.
+	/// </summary>
+	class UpdateUser : ConnectionCommandBase, IUserCallback
+	{
+		private DirectoryBatch request;
+		private CommandArguments context;
+		public void Execute(CommandArguments args)
+		{
+			context = args; request = new DirectoryBatch((IUserCallback)this);
+			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
+			if (!StringHelper.b())
+			{
+				StringHelper.UL(args, null);
+				request.pv("UsePlatformHTTPClient=true");
+			}
+			try
+			{
+				// The user edit is staged at index 0; every setter below targets that slot.
+				request.m();
+				if (!StringHelper.GD(args.DL("name")))
+				{
+					request.Y(0, args.DL("name"));
+				}
+				if (!StringHelper.GD(args.DL("loginname")))
+				{
+					request.X(0, args.DL("loginname"));
+				}
+				if (!StringHelper.GD(args.DL("email")))
+				{
+					request.j(0, args.DL("email"));
+				}
+				if (!StringHelper.GD(args.DL("notes")))
+				{
+					request.m(0, args.DL("notes"));
+				}
+				request.oW();
+			}
+			catch (BatchException ex)
+			{
+				// Only a BatchException is logged and wrapped; other exceptions pass through
+				// unwrapped.
+				SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args, request, ex);
+				throw new ClientException(ex);
+			}
+			args.LD("name", request.pE(0));
+			args.LD("loginname", request.pk(0));
+			// Email and notes may come back null, so they are published as empty strings instead.
+			args.LD("email", request.pH(0) ?? "");
+			args.LD("notes", request.pt(0) ?? "");
+			// The group name is echoed from the input, not read from the service.
+			args.LD("groupname", args.DL("groupname") ?? "");
+			args.Qy();
+			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, request);
+		}
+		public string GetDescription()
+		{
+			var info = "<mirorel:info desc='Updates a specified role.'>"
+			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + SharePointConnectionBuilder.FullInputsSchema
+			         + "<input name=loginname          desc='The login name of the user.' required='false' />"
+			         + "<input name=name               desc='The name of the role to be added.'/>"
+			         + "<input name=email              desc='The email address of the user.' />"
+			         + "<input name=notes              desc='Optional notes concerning the user.' />"
+			         + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"
+			         + "<output name=name              desc='The name of the role to be added.'/>"
+			         + "<output name=loginname         desc='The login name of the user.' />"
+			         + "<output name=email             desc='The email address of the user.' />"
+			         + "<output name=notes             desc='Optional notes concerning the user.' />"
+			         + "</mirorel:info>";
+			return info;
+		}
+		public void OnCode(int code, string text)
+		{
+
+		}
+		public void OnTextField(string first, string second, string third, string fourth, string fifth)
+		{
+
+		}
+		public void OnLongField(string name, bool flag, string first, string second, long value, string third)
+		{
+
+		}
+		/// <summary>
+		/// Certificate check callback; a failing filter leaves the earlier decision in accepted[0]
+		/// unchanged.
+		/// </summary>
+		public void ApplyResponseFilter(byte[] data, string first, string second, string third, bool[] accepted)
+		{
+			try
+			{
+				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+			}
+			catch (Exception)
+			{
+
+			}
+		}
+
+		public void OnMessage(string text)
+		{
+
+		}
+		public void OnRecord(string first, string second, bool flag1, bool flag2, string third, string fourth, string fifth, string sixth)
+		{
+
+		}
+	}
+
+}

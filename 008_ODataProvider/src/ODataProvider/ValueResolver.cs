@@ -1,0 +1,38 @@
+using System;
+
+namespace ODataProvider
+{
+    internal class ValueResolver : LocalizableBase
+    {
+
+        private StringDictionary<string, string> overrides = null;
+
+        protected internal ValueResolver()
+        {
+            overrides = new StringDictionary<string, string>();
+        }
+
+        public string Resolve(string language, string text)
+        {
+            string result = text;
+            if (language.Equals(Localizer.C))
+            {
+                string replacement = overrides.e(text);
+                if (!StringHelper.GD(replacement))
+                {
+                    result = replacement;
+                }
+            }
+            return result;
+        }
+
+        public static CompileException CreateException(string code, string message, params object[] args)
+        {
+            CompileException error = Localizer.H(Instance, code, message, args);
+            return error;
+        }
+
+        public static ValueResolver Instance = new ValueResolver();
+
+    }
+}

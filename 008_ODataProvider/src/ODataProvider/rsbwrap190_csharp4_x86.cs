@@ -1,0 +1,879 @@
+namespace ODataProvider {
+using System;
+
+
+internal class JwtBuilder {
+	private OAuthContext context;
+	internal static string Create(OAuthContext oauth)
+	{
+		JwtBuilder builder=new JwtBuilder(oauth);
+		string token=builder.BuildToken();
+		return token;
+	}
+	internal JwtBuilder(OAuthContext oauth)
+	{
+		context=oauth;
+	}
+	internal byte[] Sign(string data, int storeType, string store, string storePassword, string subject)
+	{
+		byte[] signature=null;
+		RsaProcessor rsa=new RsaProcessor(null,new object());
+		rsa.SetHashAlgorithm(2);
+		rsa.SetCertificate(new Certificate(storeType,store,storePassword,subject));
+		rsa.SetMemoryInput(StringHelper.WE(data));
+		rsa.Execute();
+		signature=rsa.GetOutput();
+		byte[] result=signature;
+		return result;
+	}
+	internal string BuildHeader()
+	{
+		CamlStringBuilder header=new CamlStringBuilder();
+		OpenObject(header);
+		AddProperty(header,"typ",(object)"JWT");
+		AddProperty(header,"alg",(object)context.GetJwtSignatureAlgorithm());
+		NameValueStore tokenData=context.GetTokenData();
+		KeyEnumerator keys=tokenData.i();
+		while(keys.Dn())
+		{
+		string key=keys.DS().ToString();
+		AddProperty(header,key,tokenData.r(key));
+		}
+		CloseObject(header);
+		string json=header.ToString();
+		return json;
+	}
+	internal string BuildClaims()
+	{
+		CamlStringBuilder claims=new CamlStringBuilder();
+		OpenObject(claims);
+		int validity=context.GetJwtValidityTime();
+		System.DateTime epoch=new System.DateTime(1970,1,1,0,0,0,0,System.DateTimeKind.Utc);
+		System.DateTime now=System.DateTime.Now.ToUniversalTime();
+		long issuedAt=((long)now.Subtract(epoch).TotalSeconds);
+		if(StringHelper.GD(context.GetJwtIssuer()))
+		{
+		throw OAuthMessages.CreateException("OAuthException","The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.",new object[0]);
+		}
+		if(!StringHelper.GD(context.GetJwtScope()))
+		{
+		AddProperty(claims,"scope",context.GetJwtScope());
+		}
+		if(!StringHelper.GD(context.GetJwtAudience()))
+		{
+		AddProperty(claims,"aud",context.GetJwtAudience());
+		}
+		AddProperty(claims,"iss",context.GetJwtIssuer());
+		AddProperty(claims,"iat",issuedAt);
+		AddProperty(claims,"exp",issuedAt+validity);
+		AddProperty(claims,"sub",context.GetJwtSubject());
+		NameValueStore sessionData=context.GetSessionData();
+		KeyEnumerator keys=sessionData.i();
+		while(keys.Dn())
+		{
+		string key=keys.DS().ToString();
+		AddProperty(claims,key,sessionData.r(key));
+		}
+		CloseObject(claims);
+		string json=claims.ToString();
+		return json;
+	}
+	internal void OpenObject(CamlStringBuilder builder)
+	{
+		builder.vQ("{");
+	}
+	internal void AddProperty(CamlStringBuilder builder, string name, object value)
+	{
+		if(value!=null&&(!(value is string)||!StringHelper.GD(value.ToString())))
+		{
+		builder.vQ("\""+name+"\""+":");
+		if(value is string)
+		{
+		builder.vQ("\"");
+		}
+		if(value is bool)
+		{
+		builder.vQ(StringHelper.sx(value.ToString().ToLower(),false));
+		}
+		else
+		{
+		builder.vQ(StringHelper.sx(value.ToString(),false));
+		}
+		if(value is string)
+		{
+		builder.vQ("\"");
+		}
+		builder.vQ(",");
+		}
+	}
+	internal string CloseObject(CamlStringBuilder builder)
+	{
+		string json;
+		if(TextHelper.b(builder,builder.X()-1).Equals(","))
+		{
+		builder.a(builder.X()-1,builder.X());
+		}
+		if(!TextHelper.b(builder,builder.X()-1).Equals("}"))
+		{
+		builder.vQ("}");
+		}
+		json=builder.ToString();
+		return json;
+	}
+	internal string BuildToken()
+	{
+		int storeType=context.GetJwtCertStoreType();
+		string store=context.GetJwtCertStore();
+		string storePassword=context.GetJwtCertStorePassword();
+		string subject=context.GetJwtCertSubject();
+		string algorithm=context.GetJwtSignatureAlgorithm();
+		if(StringHelper.GD(store)||StringHelper.GD(subject)||storeType<=0)
+		{
+		throw OAuthMessages.CreateException("OAuthException","The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.",new object[0]);
+		}
+		string header=StringHelper.bT(BuildHeader());
+		string claims=StringHelper.bT(BuildClaims());
+		if(StringHelper.GD(algorithm)||!algorithm.Equals("RS256"))
+		{
+		throw OAuthMessages.CreateException("OAuthException","Unknown JWT signature algorithm.",new object[0]);
+		}
+		string signature=StringHelper.bs(Sign(header+"."+claims,storeType,store,storePassword,subject));
+		string[] parts=new string[5];
+		parts[0]=header;
+		parts[1]=".";
+		parts[2]=claims;
+		parts[3]=".";
+		parts[4]=signature;
+		string token=System.String.Concat(parts);
+		return token;
+	}
+}
+internal class TokenPair {
+	private string token;
+	private string secret;
+	private bool enabled;
+	internal TokenPair():this("","",true)
+	{
+	}
+	internal TokenPair(string token,string secret):this(token,secret,true)
+	{
+	}
+	internal TokenPair(string token,string secret,bool enabled)
+	{
+		this.token=token;
+		this.secret=secret;
+		this.enabled=enabled;
+	}
+	internal string GetToken()
+	{
+		string result=token;
+		return result;
+	}
+	internal string GetSecret()
+	{
+		string result=secret;
+		return result;
+	}
+	internal bool IsEnabled()
+	{
+		bool result=enabled;
+		return result;
+	}
+	internal void SetSecret(string value)
+	{
+		secret=value;
+	}
+}
+internal class HttpRequestHelper {
+	internal static string SendRequest(string user,string password,string url,BuilderState settings)
+	{
+		string cookie=SendRequestForDomain(user,password,url,"",settings);
+		return cookie;
+	}
+	internal static string SendRequestForDomain(string user,string password,string url,string domain,BuilderState settings)
+	{
+		string cookie="";
+		HttpRequest2 request=new HttpRequest2();
+		ConfigureProxy(request,settings);
+		string logFile=settings.Dk("logfile");
+		ValueList<string> sensitiveParams=null;
+		if(url.LastIndexOf('/')>9)
+		{
+		url=TextHelper.a(url,0,TextHelper.a(url,9).IndexOf('/')+9);
+		}
+		request.qd("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
+		request.qb(StringHelper.bW(user));
+		request.d(StringHelper.bW(password));
+		request.q(url);
+		request.b(0);
+		if(!StringHelper.GD(domain))
+		{
+		request.qd("SSODomain="+domain);
+		}
+		try
+		{
+		request.N();
+		cookie=request.qd("SPOnlineCookie");
+		}
+		finally
+		{
+		if(!StringHelper.GD(logFile))
+		{
+		sensitiveParams=null;
+		string sensitive=settings.Dk("sensitiveurlparams");
+		if(!StringHelper.GD(sensitive))
+		{
+		sensitiveParams=new ValueList<string>();
+		sensitiveParams.W(StringHelper.Us(sensitive,true));
+		}
+		if(sensitiveParams==null)
+		{
+		sensitiveParams=new ValueList<string>();
+		}
+		Logger.V(logFile).a(4,"[Request] {0}",new string[]{StringHelper.j(sensitiveParams,request.qd("rawrequest"),"xml",true)});
+		Logger.V(logFile).a(4,"[Response] {0}",new string[]{request.qd("rawresponse")});
+		}
+		}
+		string result=cookie;
+		return result;
+	}
+	internal static void ConfigureProxy(HttpRequest2 request,BuilderState settings)
+	{
+		if(!StringHelper.GD(settings.Dk("proxy_server")))
+		{
+		request.m(settings.Dk("proxy_server"));
+		if(!StringHelper.GD(settings.Dk("proxy_port")))
+		{
+		request.W(StringHelper.ss(settings.Dk("proxy_port"),80));
+		}
+		if(!StringHelper.GD(settings.Dk("proxy_user")))
+		{
+		request.qq(settings.Dk("proxy_user"));
+		}
+		if(!StringHelper.GD(settings.Dk("proxy_password")))
+		{
+		request.r(settings.Dk("proxy_password"));
+		}
+		if(!StringHelper.GD(settings.Dk("proxy_authscheme")))
+		{
+		string authScheme=settings.Dk("proxy_authscheme").ToLower();
+		if(authScheme.Equals("basic"))
+		{
+		request.N(0);
+		}
+		else
+		{
+		if(authScheme.Equals("digest"))
+		{
+		request.N(1);
+		}
+		else
+		{
+		if(authScheme.Equals("proprietary"))
+		{
+		request.N(2);
+		}
+		else
+		{
+		if(authScheme.Equals("none"))
+		{
+		request.N(3);
+		}
+		else
+		{
+		if(authScheme.Equals("ntlm"))
+		{
+		request.N(4);
+		}
+		}
+		}
+		}
+		}
+		}
+		if(!StringHelper.GD(settings.Dk("proxy_ssltype")))
+		{
+		string sslType=settings.Dk("proxy_ssltype").ToLower();
+		if(sslType.Equals("always"))
+		{
+		request.qg(1);
+		}
+		else
+		{
+		if(sslType.Equals("auto"))
+		{
+		request.qg(0);
+		}
+		else
+		{
+		if(sslType.Equals("never"))
+		{
+		request.qg(2);
+		}
+		else
+		{
+		if(sslType.Equals("tunnel"))
+		{
+		request.qg(3);
+		}
+		}
+		}
+		}
+		}
+		}
+		else
+		{
+		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.sh(settings.Dk("proxy_auto"),true))
+		{
+		request.qd("RaiseProxyReadErrors=false");
+		request.a(true);
+		}
+		}
+		if(!StringHelper.GD(settings.Dk("firewall_server")))
+		{
+		request.qd("FirewallHost="+settings.Dk("firewall_server"));
+		if(!StringHelper.GD(settings.Dk("firewall_port")))
+		{
+		request.qd("FirewallPort="+settings.Dk("firewall_port"));
+		}
+		if(!StringHelper.GD(settings.Dk("firewall_user")))
+		{
+		request.qd("FirewallUser="+settings.Dk("firewall_user"));
+		}
+		if(!StringHelper.GD(settings.Dk("firewall_password")))
+		{
+		request.qd("FirewallPassword="+settings.Dk("firewall_password"));
+		}
+		if(!StringHelper.GD(settings.Dk("firewall_type")))
+		{
+		string firewallType=settings.Dk("firewall_type").ToLower();
+		if(firewallType.Equals("none"))
+		{
+		request.qd(System.String.Concat("FirewallType=",0));
+		}
+		else
+		{
+		if(firewallType.Equals("tunnel"))
+		{
+		request.qd(System.String.Concat("FirewallType=",1));
+		}
+		else
+		{
+		if(firewallType.Equals("socks4"))
+		{
+		request.qd(System.String.Concat("FirewallType=",2));
+		}
+		else
+		{
+		if(firewallType.Equals("socks5"))
+		{
+		request.qd(System.String.Concat("FirewallType=",3));
+		}
+		}
+		}
+		}
+		}
+		}
+		string sslCert=settings.Dk("sslcert");
+		if(!StringHelper.GD(sslCert))
+		{
+		if(!sslCert.Equals("*"))
+		{
+		request.qk(settings.Dk("sslcert"));
+		}
+		else
+		{
+		request.qd("AcceptAnyServerCert=true");
+		}
+		}
+	}
+}
+internal class HttpOperationBase {
+}
+internal class DefaultValues {
+	internal static DefaultValues Instance=new DefaultValues();
+	internal string FirstValue;
+	internal string SecondValue;
+	internal string ThirdValue;
+	static DefaultValues()
+	{
+		Instance.FirstValue="a";
+		Instance.SecondValue="b";
+		Instance.ThirdValue="c";
+	}
+}
+internal class ConnectionBase2 {
+}
+internal sealed class HttpSchema {
+	internal static string OutputSchema;
+	internal static string InputSchema;
+	internal static string OAuthSchema;
+	internal static string ParameterSchema;
+	internal static string FullSchema;
+	static HttpSchema()
+	{
+		OutputSchema=("<output name=statuscode     desc='The HTTP status code returned from the request.' />"+"<output name=content        desc='The content of the HTTP response.' />"+"<output name=cookie:*       desc='The cookies returned with the response.' />"+"<output name=allcookies     desc='All of the cookies from the response, returned as a single string.' />"+"<output name=header:*       desc='The headers returned with the response.' />");
+		InputSchema=("<input name=user            desc='The username to authenticate with if the authscheme parameter is set to something other than None.' />"+"<input name=password        desc='The password to authenticate with if the authscheme parameter is set to something other than None.' />"+"<input name=authscheme      desc='The authorization mechanism to use. Only relevant if user and password are provided. Valid values are BASIC, DIGEST, and NTLM. Defaults to BASIC.' values='NONE,BASIC,DIGEST,NTLM' default='BASIC' />");
+		OAuthSchema=("<input name='version' values='Disabled,1.0,2.0' default='Disabled' desc='The OAuth version. Use OAuth to authorize the request. Default is Disabled.'/>"+"<input name='token' desc='The request token for OAuth.'/>"+"<input name='token_secret' desc='The request token secret. OAuth 1.0 only.'/>"+"<input name='sign_method' values='HMAC-SHA1,PLAINTEXT' default='HMAC-SHA1' desc='The signature method used to calculate the signature for OAuth 1.0.' />"+"<input name='client_id' desc='The client Id. OAuth 1.0 only.'/>"+"<input name='client_secret' desc='The client secret. OAuth 1.0 only.'/>");
+		ParameterSchema=("<input name=paramname#  desc='The name for each parameter to pass with the request.'/>"+"<input name=paramvalue# desc='The value for each parameter to pass with the request.'/>");
+		FullSchema=(DescriptionBuilder.a("http")+DescriptionBuilder.a("http","header")+DescriptionBuilder.a("http","cookie")+"<ns prefix='ssl' name='http://www.feed-namespaces.example/ns?ssl/' />"+"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"+"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' />"+"<input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' />"+"<input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' />"+"<input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' />"+"<input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' />"+"<input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' />"+"<input name='proxy_authtoken'   desc='The proxy authentication token.' />"+"<input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>"+"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' />"+"<input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' />"+"<input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' />"+"<input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' />"+"<input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>"+"<input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>"+"<input name='charset'           desc='The charset of the exchanged/transferred data.' default='UTF-8'/>"+"<input name=httpversion      desc='Version of the HTTP protocol to use.' values='1.0,1.1' default='1.1' />"+"<input name=cookie:*         desc='Any cookies to add to the request.' />"+"<input name=followredirects  desc='Whether or not to follow HTTP redirects.' values='TRUE,FALSE' default='TRUE' />"+"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"+"<input name='sslclientcert'     desc='The name of the certificate store for the client certificate.' />"+"<input name='sslclientcerttype' desc='The store type of the client certificate.' values='USER,MACHINE,PFXFILE,PFXBLOB,JKSFILE,JKSBLOB,PEMKEY_FILE,PEMKEY_BLOB,PUBLIC_KEY_FILE,PUBLIC_KEY_BLOB,SSHPUBLIC_KEY_BLOB,P7BFILE,P7BBLOB,SSHPUBLIC_KEY_FILE,PPKFILE,PPKBLOB,XMLFILE,XMLBLOB' />"+"<input name='sslclientcertpassword' desc='The password of the client certificate.' />"+"<input name='sslclientcertsubject' desc='The subject of the client certificate. Using an asterisk will find the first certificate in the store.' />"+"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>"+"<input name='verbosity'         desc='The detail level to use when logging the exchanged/transferred data to the file specified by the logfile input.'/>"+"<output name=ssl:issuer          desc='The issuer of the SSL certificate.' />"+"<output name=ssl:subject         desc='The subject of the SSL certificate.' />"+OutputSchema);
+	}
+	internal static string SanitizeName(string name)
+	{
+		string result="";
+		int index=0;
+		while(index<name.Length)
+		{
+		char c=name[index];
+		if(c=='@'||(c>='0'&&c<='9')||(c>='A'&&c<='Z')||(c>='a'&&c<='z'))
+		{
+		result=result+c;
+		}
+		index++;
+		}
+		return result;
+	}
+	internal static void AppendCookies(CommandArguments args,NameValueStore cookies)
+	{
+		string allCookies="";
+		KeyEnumerator keys=cookies.i();
+		while(keys.Dn())
+		{
+		string name=((string)keys.DS());
+		if(!(cookies.r(name) is EventQueue))
+		{
+		string value=((string)cookies.r(name));
+		args.LD("cookie:"+SanitizeName(name),value);
+		allCookies=allCookies+name+"="+value+";";
+		}
+		else
+		{
+		EventQueue values=((EventQueue)cookies.r(name));
+		int index=0;
+		while(index<values.F())
+		{
+		string value=((string)values.vS(index));
+		args.LD("cookie:"+SanitizeName(name)+"#",value);
+		allCookies=allCookies+name+"="+value+";";
+		index++;
+		}
+		}
+		}
+		args.LD("allcookies",allCookies);
+	}
+	internal static void AppendHeaders(CommandArguments args,NameValueStore headers)
+	{
+		KeyEnumerator keys=headers.i();
+		while(keys.Dn())
+		{
+		string name=((string)keys.DS());
+		if(!(headers.r(name) is EventQueue))
+		{
+		args.LD("header:"+SanitizeName(name),(string)headers.r(name));
+		}
+		else
+		{
+		EventQueue values=((EventQueue)headers.r(name));
+		int index=0;
+		while(index<values.F())
+		{
+		args.LD("header:"+SanitizeName(name)+"#",(string)values.vS(index));
+		index++;
+		}
+		}
+		}
+	}
+	internal static string ComputeGuid(string content)
+	{
+		string guid=StringHelper.bh(StringHelper.bI((new System.Text.ASCIIEncoding()).GetBytes(content)));
+		return guid;
+	}
+	internal static HttpRequest GetConnection(CommandArguments args)
+	{
+		BuilderState settings=args.Qt();
+		if(settings.DM("connectionpoolkey")<=0)
+		{
+		settings=args.Qo();
+		settings.AI("connectionpoolkey","HttpOps");
+		settings.DR(args.Qt());
+		}
+		HttpRequest connection=new HttpRequest(settings);
+		return connection;
+	}
+}
+internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
+	public string GetSchema()
+	{
+		return "<mirorel:info desc='Get a document from the Web using the HTTP get method.'>"+HttpSchema.FullSchema+HttpSchema.InputSchema+HttpSchema.OAuthSchema+"<input name=header:name#            desc='The name for each custom header to pass with the request.' />"+"<input name=header:value#           desc='The value for each custom header to pass with the request.' />"+"<input name=url                 desc='The URL to retrieve.' default='' required='true'/>"+"<input name=ifmodifiedsince     desc='The if-modified-since date and time to use as a filter for the results retrieved (for example: Sat, 25 Feb 2006 04:11:47 GMT).' />"+"<input name=localfile           desc='If specified, the results of the get will be written to this file.' /></mirorel:info>";
+	}
+	public void Execute(CommandArguments args)
+	{
+		this.q(args);
+	}
+	private NameValueStore cookies=new NameValueStore();
+	private NameValueStore headers=new NameValueStore();
+	protected override void ProcessRequest(CommandArguments args)
+	{
+		if(StringHelper.b())
+		{
+		StringHelper.UL(args,new string[]{"localfile"});
+		}
+		N=args;
+		HttpRequest connection=HttpSchema.GetConnection(args);
+		string version=args.DL("version");
+		if(!StringHelper.GD(version)&&(version.Equals("1.0")||version.Equals("2.0")))
+		{
+		OAuthContext oauth=OAuthContext.CreateFromSettings(args);
+		connection.W("Authorization",OAuthFlow.BuildSignedUrl(oauth,"GET",connection.eY()));
+		}
+		string localFile=args.DL("localfile");
+		if(!StringHelper.GD(localFile))
+		{
+		connection.lW(args.DC(localFile));
+		}
+		HttpRequestHandler handler=new HttpRequestHandler(connection);
+		HttpExecutor executor=new HttpExecutor();
+		executor.h(handler,"GET");
+		cookies=handler.GetCookies();
+		headers=handler.GetResponseHeaders();
+		string content=executor.N();
+		args.LD("statuscode",handler.GetStatusLine());
+		args.LD("rss:guid",HttpSchema.ComputeGuid(content));
+		if(!(handler.GetResponseContentType().Equals("")||handler.GetResponseText().Equals("")))
+		{
+		args.LD("ssl:issuer",handler.GetResponseContentType());
+		args.LD("ssl:subject",handler.GetResponseText());
+		}
+		HttpSchema.AppendCookies(args,cookies);
+		HttpSchema.AppendHeaders(args,headers);
+		args.LD("content",content);
+		args.Lv("Get "+args.DL("url"),content);
+	}
+}
+internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
+	public string GetSchema()
+	{
+		return "<mirorel:info desc='Post data to a URL using the HTTP post method.'>"+HttpSchema.FullSchema+HttpSchema.InputSchema+HttpSchema.OAuthSchema+"<input name=header:name#            desc='The name for each custom header to pass with the request.' />"+"<input name=header:value#           desc='The value for each custom header to pass with the request.' />"+HttpSchema.ParameterSchema+"<input name=url                 desc='The destination URL.' default='' required='true'/>"+"<input name=postdata            desc='Data to include in the post. Use file:// followed by a file path to post the contents of a file.' default='' />"+"<input name=contenttype         desc='The content type for the post. Default is application/x-www-form-urlencoded' />"+"<input name=formencoding        desc='When encoding paramname# and paramvalue#, the format to use.' values='URLENCODED,FORMDATA' default='URLENCODED'/>"+"<input name=method              desc='The HTTP Method.' default='POST' value='POST,PUT,PATCH' /></mirorel:info>";
+	}
+	public void Execute(CommandArguments args)
+	{
+		this.q(args);
+	}
+	protected override void ProcessRequest(CommandArguments args)
+	{
+		string method=args.DL("method");
+		if(StringHelper.sr(method,"POST")&&StringHelper.b())
+		{
+		StringHelper.UL(args,null);
+		}
+		N=args;
+		HttpRequest connection=HttpSchema.GetConnection(args);
+		HttpRequestHandler handler=new HttpRequestHandler(connection);
+		string postData=args.DL("postdata");
+		if(StringHelper.GD(postData))
+		{
+		postData=args.DL("putdata");
+		}
+		string contentType=args.DL("contenttype");
+		string version=args.DL("version");
+		CamlStringBuilder body=new CamlStringBuilder();
+		if(StringHelper.GD(postData))
+		{
+		if(args.DE("paramname")>0)
+		{
+		int nameCount=args.DE("paramname");
+		int valueCount=args.DE("paramvalue");
+		if(nameCount!=valueCount)
+		{
+		throw new ClientException("Mismatch between the paramname and paramvalue parameters.");
+		}
+		bool formData=StringHelper.sN(args.DL("formencoding"),"FORMDATA");
+		if(formData)
+		{
+		connection.lt("MULTIPARTFORMDATA");
+		}
+		int index=0;
+		while(index<nameCount)
+		{
+		string name=args.LQ("paramname",index);
+		string value=args.LQ("paramvalue",index);
+		if(formData)
+		{
+		if(value.StartsWith("file:///"))
+		{
+		try
+		{
+		handler.AddFormFieldBytes(name,StringHelper.V(new FileSource(TextHelper.a(value,"file:///".Length))));
+		}
+		catch(System.Exception)
+		{
+		throw new ClientException("Unable to open the file.");
+		}
+		}
+		else
+		{
+		handler.AddFormField(name,value);
+		}
+		}
+		else
+		{
+		if(value.StartsWith("file:///"))
+		{
+		throw new ClientException("file:///filename is only supported for FORMDATA formencoding (URLENCODED,FORMDATA).");
+		}
+		if(index>0)
+		{
+		body.vQ("&");
+		}
+		body.vQ(name);
+		body.vQ("=");
+		if(!StringHelper.GD(version)&&version.Equals("1.0"))
+		{
+		body.vQ(StringHelper.Gm(value));
+		}
+		else
+		{
+		body.vQ(StringHelper.GI(value));
+		}
+		}
+		index++;
+		}
+		}
+		}
+		else
+		{
+		if(postData.StartsWith("file://"))
+		{
+		if(StringHelper.GD(contentType))
+		{
+		contentType=GetContentType(TextHelper.a(postData,7));
+		}
+		body.vQ(postData);
+		}
+		else
+		{
+		if(StringHelper.GD(contentType))
+		{
+		if(StringHelper.sr(method,"POST"))
+		{
+		contentType="application/x-www-form-urlencoded";
+		}
+		else
+		{
+		contentType="text/html";
+		}
+		}
+		if(contentType.Equals("application/x-www-form-urlencoded"))
+		{
+		if(!StringHelper.GD(version)&&version.Equals("1.0"))
+		{
+		body.vQ(StringHelper.Gm(postData));
+		}
+		else
+		{
+		body.vQ(StringHelper.GI(postData));
+		}
+		}
+		else
+		{
+		body.vQ(postData);
+		}
+		}
+		}
+		if(body.X()>0)
+		{
+		handler.SetRequestBody(body.ToString());
+		}
+		if(!StringHelper.GD(version)&&(version.Equals("1.0")||version.Equals("2.0")))
+		{
+		OAuthContext oauth=OAuthContext.CreateFromSettings(args);
+		oauth.SetDescription(contentType);
+		if(body.X()>0)
+		{
+		oauth.SetPostData(handler.GetRequestBody());
+		}
+		connection.W("Authorization",OAuthFlow.BuildSignedUrl(oauth,method,connection.eY()));
+		}
+		connection.lJ(contentType);
+		HttpExecutor executor=new HttpExecutor();
+		string content=executor.N(handler,method);
+		args.LD("statuscode",handler.GetStatusLine());
+		args.LD("rss:guid",HttpSchema.ComputeGuid(content));
+		if(!(handler.GetResponseContentType().Equals("")||handler.GetResponseText().Equals("")))
+		{
+		args.LD("ssl:issuer",handler.GetResponseContentType());
+		args.LD("ssl:subject",handler.GetResponseText());
+		}
+		NameValueStore cookies=handler.GetCookies();
+		NameValueStore headers=handler.GetResponseHeaders();
+		HttpSchema.AppendCookies(args,cookies);
+		HttpSchema.AppendHeaders(args,headers);
+		args.LD("content",content);
+		args.Lv(method+" to "+args.DL("url"),content);
+	}
+	private static string GetContentType(string path)
+	{
+		string extension=StringHelper.Gs(StringHelper.sB(StringHelper.h(path),""));
+		string contentType;
+		if(extension.Equals(".txt"))
+		{
+		contentType="text/plain";
+		}
+		else
+		{
+		if(extension.Equals(".xml"))
+		{
+		contentType="application/xml";
+		}
+		else
+		{
+		if(extension.Equals(".jpg")||extension.Equals(".jpeg"))
+		{
+		contentType="image/jpeg";
+		}
+		else
+		{
+		if(extension.Equals(".png"))
+		{
+		contentType="image/png";
+		}
+		else
+		{
+		if(extension.Equals(".json"))
+		{
+		contentType="application/json";
+		}
+		else
+		{
+		contentType="application/octet-stream";
+		}
+		}
+		}
+		}
+		}
+		return contentType;
+	}
+}
+internal class CryptoHelper2 {
+	internal static byte[] Decrypt(string password,string data)
+	{
+		byte[] key=null;
+		System.Security.Cryptography.AesCryptoServiceProvider aes=null;
+		System.Security.Cryptography.ICryptoTransform decryptor=null;
+		if(password.Length>16)
+		{
+		throw new System.Exception("The password of decrypt should be less than 16 bit.");
+		}
+		if(password.Length<16)
+		{
+		password=PadRight(password,' ',16);
+		}
+		try
+		{
+		key=System.Text.Encoding.UTF8.GetBytes(password);
+		aes=new System.Security.Cryptography.AesCryptoServiceProvider();
+		aes.Key=key;
+		aes.Mode=System.Security.Cryptography.CipherMode.ECB;
+		aes.Padding=System.Security.Cryptography.PaddingMode.PKCS7;
+		decryptor=aes.CreateDecryptor();
+		byte[] encrypted=System.Convert.FromBase64String(data);
+		byte[] decrypted=decryptor.TransformFinalBlock(encrypted,0,encrypted.Length);
+		return decrypted;
+		}
+		catch(System.Exception ex)
+		{
+		throw new System.Exception("Unable to decrypt value: "+ex.Message);
+		}
+	}
+	internal static string PadRight(string value,char padding,int length)
+	{
+		string result=value;
+		int count=value.Length;
+		while(count<length)
+		{
+		result=result+padding;
+		count++;
+		}
+		return result;
+	}
+}
+internal class OptionGroup {
+	internal StringDictionary<string,string> Options=new StringDictionary<string,string>();
+	internal ItemCollection<string> Names=null;
+}
+internal class ResponseEnvelope {
+	internal string Name="";
+	internal ItemCollection<NameValueEntry> Entries=new ItemCollection<NameValueEntry>(2);
+	internal QueryPart Context=null;
+	internal ResponseEnvelope()
+	{
+		Context=new QueryPart(this);
+	}
+}
+internal class NameValueEntry {
+	internal string Name="";
+	internal string Value="";
+	internal string Source="";
+}
+internal class TableDefinition {
+	internal string Name="";
+	internal string Schema="";
+	internal string Alias="";
+	internal ItemCollection<SortInfo> Columns=new ItemCollection<SortInfo>();
+}
+internal class TableSchema {
+	internal bool IsReadOnly=false;
+	internal string Name="";
+	internal string Description="";
+	internal string Path="";
+	internal ItemCollection<OptionGroup> Groups=null;
+	internal ItemCollection<string> Keys=new ItemCollection<string>();
+	internal ItemCollection<SortInfo> Columns=new ItemCollection<SortInfo>();
+	internal StringDictionary<string,SortInfo> ColumnMap=new StringDictionary<string,SortInfo>();
+	internal StringDictionary<string,string> Properties=new StringDictionary<string,string>();
+	internal ItemCollection<SortableEntry> Relations=new ItemCollection<SortableEntry>();
+}
+internal class ColumnInfo3:System.Collections.IComparer {
+	public int Compare(object x, object y)
+	{
+		int result=string.Compare(((ColumnInfo3)x).Name,((ColumnInfo3)y).Name,System.StringComparison.OrdinalIgnoreCase);
+		return result;
+	}
+	internal string Caption="";
+	internal TableSchema Parent=null;
+	internal string Name="";
+	internal bool IsHidden=false;
+	internal StringDictionary<string,string> Attributes=new StringDictionary<string,string>();
+}
+internal class Int32ColumnDefinition:TableDefinition {
+	internal string TypeName="Edm.Int32";
+	internal bool IsNullable=false;
+}
+internal class TableInfo2:System.Collections.IComparer {
+	public int Compare(object x, object y)
+	{
+		int result=string.Compare(((TableInfo2)x).Name,((TableInfo2)y).Name,System.StringComparison.OrdinalIgnoreCase);
+		return result;
+	}
+	internal string Name="";
+	internal string Schema="";
+	internal string Catalog="";
+	internal string Description="";
+	internal string Path="";
+	internal bool IsView=false;
+	internal bool IsReadOnly=false;
+	internal bool IsHidden=false;
+	internal bool IsSystem=false;
+	internal bool IsTemporary=false;
+	internal ItemCollection<ColumnMetadata2> Columns=new ItemCollection<ColumnMetadata2>();
+}
+internal class ColumnMetadata2 {
+	internal string Name="";
+	internal string Text="";
+	internal string Kind="";
+	internal bool IsKey=false;
+	internal int Precision=-1;
+	internal int Scale=-1;
+	internal int MaxLength=-1;
+	internal int Position=-1;
+}
+}

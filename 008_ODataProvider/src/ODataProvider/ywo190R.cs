@@ -1,0 +1,805 @@
+using System;
+using System.Collections;
+using System.Resources;
+using System.Windows.Forms;
+using System.Data.SqlTypes;
+using System.Runtime.Remoting.Messaging;
+using System.Security.Cryptography.X509Certificates;
+namespace ODataProvider {
+/// <summary>
+/// Lists a document library by reusing the shared item listing. This class only supplies its own
+/// schema text, the extra fields to request and the mapping of those fields to named values.
+/// </summary>
+internal class ListDocumentsActivity : ListItemsActivity, ConnectionCommandBase {
+		protected internal override string GetInfoXml() {
+			string info;
+			string[] parts = new string[5];
+			// The five parts are joined in array order, so the shared connection and library
+			// inputs sit between the description header and the activity-specific inputs and
+			// outputs.
+			parts[0] = "<mirorel:info desc='Lists all the documents and folders in a library on a SharePoint site.'>";
+			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
+			parts[3] = SharePointConnectionBuilder.LibraryInputSchema;
+			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\t  desc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder       desc='The subfolder url of the document library. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=maxresults      desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title          desc='The title of the item.'/>" + "<output name=id             desc='The ID of the item.' />" + "<output name=modifiedby     desc='The person who modified the document.'/>" + "<output name=createdby      desc='The person who created the document.'/>" + "<output name=created        desc='The date when the document was created.'/>" + "<output name=modified       desc='The date when the document was modified.'/>" + "<output name=version        desc='The version of the document.'/>" + "<output name=contenttype    desc='The content type of the document.'/>" + "<output name=filename       desc='The name of the document.' />" + "<output name=filesize       desc='The file size of the document.' />" + "<output name=filetype       desc='The file type (extension) of the document.' />" + "<output name=checkincomment desc='The comments, if any, added to the dcoument when it was checked in.' />" + "<output name=checkedoutto   desc='The person, if any, the document has been checked out by.' />" + "</mirorel:info>";
+			info = String.Concat(parts);
+			return info;
+		}
+		protected internal override string GetDefaultFields() {
+			// These are internal field names, where "_x0020_" stands for a space in the display
+			// name. The list begins with a comma, so it yields an empty first entry if it is split
+			// on commas as it stands.
+			String fields = ",File_x0020_Size,File_x0020_Type,CheckoutUser,_CheckinComment";
+			return fields;
+		}
+		protected internal override void SetItemField(CommandArguments args, string field, string value) {
+			// The base mapping runs first for every field, so the common outputs such as title and
+			// id are kept, and the checks below only add document-specific values.
+			base.SetItemField(args, field, value);
+			// Field names are compared with string.Equals, which is ordinal and case-sensitive, so
+			// a name that differs only in case falls through every branch and gets no extra value.
+			bool notMatch = !field.Equals("FileLeafRef");
+			if (!notMatch) {
+				// The file name, size, check-in comment and checkout user go through
+				// ParseLookupValue. The file type is the only value passed on unchanged.
+				args.LD("filename", ListItemsActivity.ParseLookupValue(value));
+			} else {
+				notMatch = !field.Equals("File_x0020_Size");
+				if (!notMatch) {
+					args.LD("filesize", ListItemsActivity.ParseLookupValue(value));
+				} else {
+					notMatch = !field.Equals("File_x0020_Type");
+					if (!notMatch) {
+						args.LD("filetype", value);
+					} else {
+						notMatch = !field.Equals("_CheckinComment");
+						if (!notMatch) {
+							args.LD("checkincomment", ListItemsActivity.ParseLookupValue(value));
+						} else {
+							notMatch = !field.Equals("CheckoutUser");
+							if (!notMatch) {
+								args.LD("checkedoutto", ListItemsActivity.ParseLookupValue(value));
+							}
+						}
+					}
+				}
+			}
+		}
+	}
+
+
+/// <summary>
+/// Lists groups through a DirectoryBatch. The batch reports each group back through AddGroup, and
+/// the rows are written only after the whole batch call has returned.
+/// </summary>
+internal class ListGroupsActivity : ConnectionCommandBase, IUserCallback {
+		private DirectoryBatch batch;
+		private CommandArguments context;
+		public void Execute(CommandArguments args) {
+			context = args;
+			// The batch holds this instance as its callback target, so AddGroup and the
+			// certificate check run on this object while the batch call below is still in
+			// progress.
+			this.batch = new DirectoryBatch((IUserCallback) this);
+			SharePointConnectionBuilder.WriteOptionsPrefixed(args, this.batch);
+			bool skipPlatformClient = !StringHelper.b();
+			if (!skipPlatformClient) {
+				StringHelper.UL(args, null);
+				this.batch.pv("UsePlatformHTTPClient=true");
+			}
+			// Clears groups collected by an earlier Execute on the same instance. Without this, a
+			// reused activity would write the old groups again.
+			groups.Clear();
+			try {
+				// A username given as input selects the groups of that user. Without one, the call
+				// with no arguments is used instead.
+				bool noUserName = StringHelper.GD(args.DL("username"));
+				if (!noUserName) {
+					this.batch.pi(args.DL("username"));
+				} else {
+					this.batch.G();
+				}
+			}
+			catch(BatchException ex) {
+				SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args, this.batch, (Exception) ex);
+				// Errors that ThrowUnlessIgnorable lets through fall out of the catch. The groups
+				// already collected are then still logged and written below, so an ignorable
+				// failure can return a partial result.
+				SharePointConnectionBuilder.ThrowUnlessIgnorable((Exception) ex);
+			}
+			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, this.batch);
+			int index;
+			// Groups are written in the order AddGroup queued them.
+			for(index = 0; index < groups.F(); index++) {
+				WriteGroup((GroupInfo) groups.vS(index));
+			}
+		}
+		public string GetInfoXml() {
+			string info = "<mirorel:info desc='Lists all the groups on a SharePoint site or the groups associated with a specified user.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name=username            desc='The login name of the user to return groups for.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<output name=defaultlogin \t    desc='The user name of the default user for the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=description        desc='A description of the group.' />" + "<output name=id                 desc='A unique Id for the group. This is assigned by SharePoint and will be populated after calling the ListGroups method.' />" + "<output name=name               desc='The name of the group.' />" + "<output name=ownerlogin         desc='The user name of the owner of the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=ownertype          desc='The type of owner. User or group.' />" + "</mirorel:info>";
+			return info;
+		}
+		private void WriteGroup(GroupInfo group) {
+			context.LD("defaultlogin", group.DefaultLogin);
+			context.LD("description", group.Description);
+			context.LD("id", group.Id);
+			context.LD("name", group.Name);
+			context.LD("ownerlogin", group.OwnerLogin);
+			// Only an OwnerType of 0 is reported as "User". Every other value, including the
+			// default -1 of a GroupInfo whose type was never set, is reported as "Group".
+			bool isGroupOwner = !(group.OwnerType == 0);
+			if (!isGroupOwner) {
+				context.LD("ownertype", "User");
+			} else {
+				context.LD("ownertype", "Group");
+			}
+			context.Qy();
+		}
+		public void OnStatus(int code, string message) {
+		}
+		/// <summary>
+		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
+		/// value the caller passed in.
+		/// </summary>
+		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
+			try {
+				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+			}
+			catch(System.Exception) {
+			}
+		}
+		public void OnMessage(string message) {
+		}
+		public void AddGroup(string description, string id, string name, string value1, string value2) {
+			GroupInfo group;
+			group = new GroupInfo();
+			group.Description = description;
+			group.Id = id;
+			group.Name = name;
+			// Owner data is read from the last entry the batch holds when this callback fires. The
+			// group just reported must therefore be the newest one. If N() returns 0, last is -1.
+			int last = this.batch.N() - 1;
+			group.DefaultLogin = this.batch.l(last);
+			group.OwnerLogin = this.batch.c(last);
+			group.OwnerType = this.batch.i(last);
+			groups.Add(group);
+		}
+		public void OnItem(string name, bool flag, string value1, string value2, long number, string value3) {
+		}
+		public void OnColumn(string name, string type, bool flag1, bool flag2, string value1, string value2, string value3, string value4) {
+		}
+		private EventQueue groups = new EventQueue();
+	}
+
+
+/// <summary>
+/// Holds one group between AddGroup and WriteGroup. The string fields default to empty text, not
+/// null, and OwnerType defaults to -1.
+/// </summary>
+internal sealed class GroupInfo {
+		public string DefaultLogin = "";
+		public string Description = "";
+		public string Id = "";
+		public string Name = "";
+		public string OwnerLogin = "";
+		public int OwnerType = -1;
+	}
+
+
+/// <summary>
+/// Lists the fields of one list through a REST GET on its Fields collection. The parser calls
+/// WriteFields for each entry in the response.
+/// </summary>
+internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
+		private CommandArguments context;
+		public void Execute(CommandArguments args) {
+			this.context = args;
+			// The parser is given this instance as its listener, so WriteFields runs on this
+			// object during ExecuteRequest. It relies on context having been set first.
+			SoapResponseParser parser = new SoapResponseParser((IParseListener) this, false);
+			SharePointConnector connector = new SharePointConnector(args, parser);
+			connector.Configure();
+			string listName = args.DL("list");
+			// Rejects an empty list name before any request is built, so no URL with an empty
+			// title is ever sent.
+			bool ok = !StringHelper.GD(listName);
+			if (!ok) {
+				throw ErrorMessages.CreateError("SharePointException", "A list name must be specified.", new object[0]);
+			}
+			// The list name is passed through EncodePlusSigns before it is placed inside
+			// getbytitle('{0}').
+			string url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/Fields", connector.EncodePlusSigns(new string[] {
+				listName
+			}));
+			connector.ExecuteRequest(args, url, "GET", null);
+			// Parse errors are not thrown while parsing. They are stored in the parser and
+			// rethrown here once the request has finished.
+			ok = parser.GetError() == null;
+			if (!ok) {
+				throw parser.GetError();
+			}
+		}
+		public string GetInfoXml() {
+			string info = "<mirorel:info desc='Get the history for the specified the List Item.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=loginname                      desc='' />" + "<output name=title                          desc='' />" + "<output name=id                             desc='' />" + "<output name=type                           desc='' />" + "<output name=description                    desc='' />" + "</mirorel:info>";
+			return info;
+		}
+		/// <summary>
+		/// Collects one field entry. Properties can come in any order, so the taxonomy ids, the
+		/// type name and the output type are held in locals and used only after the loop has seen
+		/// every property.
+		/// </summary>
+		public void WriteFields(ParsedEntry entry) {
+			string termStoreId = null;
+			string termSetId = null;
+			string anchorId = null;
+			string typeName = null;
+			string outputType = null;
+			int index;
+			for(index = 0; index < entry.propertyNames.F(); index++) {
+				// Each property name is checked against the known names in turn. Properties that
+				// match none of them are ignored.
+				bool notMatch = !StringHelper.sN("TypeAsString", (string) entry.propertyNames.vS(index));
+				if (!notMatch) {
+					typeName = (string) entry.propertyValues.vS(index);
+					this.context.LD("type", (string) entry.propertyValues.vS(index));
+				} else {
+					notMatch = !StringHelper.sN("MaxLength", (string) entry.propertyNames.vS(index));
+					if (!notMatch) {
+						this.context.LD("columnsize", (string) entry.propertyValues.vS(index));
+					} else {
+						notMatch = !StringHelper.sN("Title", (string) entry.propertyNames.vS(index));
+						if (!notMatch) {
+							this.context.LD("displayname", (string) entry.propertyValues.vS(index));
+						} else {
+							notMatch = !StringHelper.sN("InternalName", (string) entry.propertyNames.vS(index));
+							if (!notMatch) {
+								string internalName = (string) entry.propertyValues.vS(index);
+								this.context.LD("name", internalName);
+								// iskey is "true" only for the field whose internal name matches
+								// "id". Every other field gets "false".
+								notMatch = !StringHelper.sN("id", internalName);
+								if (!notMatch) {
+									this.context.LD("iskey", "true");
+								} else {
+									this.context.LD("iskey", "false");
+								}
+							} else {
+								notMatch = !StringHelper.sN("Required", (string) entry.propertyNames.vS(index));
+								if (!notMatch) {
+									this.context.LD("isrequired", (string) entry.propertyValues.vS(index));
+								} else {
+									notMatch = !StringHelper.sN("Hidden", (string) entry.propertyNames.vS(index));
+									if (!notMatch) {
+										this.context.LD("hidden", (string) entry.propertyValues.vS(index));
+									} else {
+										notMatch = !StringHelper.sN("ReadOnlyField", (string) entry.propertyNames.vS(index));
+										if (!notMatch) {
+											this.context.LD("readonly", (string) entry.propertyValues.vS(index));
+										} else {
+											notMatch = !StringHelper.sN("FromBaseType", (string) entry.propertyNames.vS(index));
+											if (!notMatch) {
+												this.context.LD("frombasetype", (string) entry.propertyValues.vS(index));
+											} else {
+												notMatch = !StringHelper.sN("SspId", (string) entry.propertyNames.vS(index));
+												if (!notMatch) {
+													termStoreId = (string) entry.propertyValues.vS(index);
+												} else {
+													notMatch = !StringHelper.sN("TermSetId", (string) entry.propertyNames.vS(index));
+													if (!notMatch) {
+														termSetId = (string) entry.propertyValues.vS(index);
+													} else {
+														notMatch = !StringHelper.sN("AnchorId", (string) entry.propertyNames.vS(index));
+														if (!notMatch) {
+															anchorId = (string) entry.propertyValues.vS(index);
+														} else {
+															notMatch = !StringHelper.sN("OutputType", (string) entry.propertyNames.vS(index));
+															if (!notMatch) {
+																outputType = (string) entry.propertyValues.vS(index);
+															}
+														}
+													}
+												}
+											}
+										}
+									}
+								}
+							}
+						}
+					}
+				}
+			}
+			// The taxonomy ids are written only for TaxonomyFieldType fields. For these the three
+			// ids come from SspId, TermSetId and AnchorId, and an id that was absent from the
+			// entry stays null.
+			bool notSpecialType = !StringHelper.sN(typeName, "TaxonomyFieldType");
+			if (!notSpecialType) {
+				this.context.LD("termstoreid", termStoreId);
+				this.context.LD("termsetid", termSetId);
+				this.context.LD("anchorid", anchorId);
+			} else {
+				// For a Calculated field the type written earlier is written again with the name
+				// of its result type appended, in the form "Calculated(name)". The name comes from
+				// FieldTypeNames.
+				notSpecialType = !StringHelper.sN(typeName, "Calculated");
+				if (!notSpecialType) {
+					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ss(outputType, 2)), ")"));
+				}
+			}
+			// Qy runs once per field entry, after all of its properties have been handled.
+			this.context.Qy();
+		}
+	}
+
+
+/// <summary>
+/// Lists the items of a link list through the shared item listing. It adds only the URL field.
+/// </summary>
+internal class ListLinksActivity : ListItemsActivity, ConnectionCommandBase {
+		protected internal override string GetInfoXml() {
+			string info;
+			string[] parts = new string[5];
+			parts[0] = "<mirorel:info desc='Lists the links in a link list.'>";
+			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
+			parts[3] = SharePointConnectionBuilder.ListInputSchema;
+			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\tdesc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder     desc='The subfolder url of the list. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=filter        desc='The filter used to search the items. Use CAML query string.'/>" + "<input name=maxresults    desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title        desc='The title of the link.'/>" + "<output name=id           desc='The ID of the link.' />" + "<output name=modifiedby   desc='The person who modified the link.'/>" + "<output name=createdby    desc='The person who created the link.'/>" + "<output name=created      desc='The date when the link was created.'/>" + "<output name=modified     desc='The date when the link was modified.'/>" + "<output name=version      desc='The version of the link.'/>" + "<output name=contenttype  desc='The content type of the link.'/>" + "<output name=url          desc='The URL of the link.'/>" + "</mirorel:info>";
+			info = String.Concat(parts);
+			return info;
+		}
+		protected internal override string GetDefaultFields() {
+			String fields = ",URL";
+			return fields;
+		}
+		protected internal override void SetItemField(CommandArguments args, string field, string value) {
+			// The common item values are set first. The URL value is added only for the field
+			// named exactly "URL".
+			base.SetItemField(args, field, value);
+			bool notMatch = !field.Equals("URL");
+			if (!notMatch) {
+				args.LD("url", value);
+			}
+		}
+	}
+
+
+/// <summary>
+/// Lists the lists of a site through an IOptionWriterGc. The writer calls WriteBulk once per list,
+/// and the writer's current values are read there.
+/// </summary>
+internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
+		private IOptionWriterGc writer;
+		private CommandArguments context;
+		private string mask;
+		private string listType;
+		public string GetInfoXml() {
+			string info;
+			string[] parts = new string[6];
+			parts[0] = "<mirorel:info desc='Lists all the lists on a SharePoint site.'>";
+			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
+			// The listtype values come from the template names plus "ALL", which is added at the
+			// start of the next part. The description header, template names and closing outputs
+			// must stay in this part order.
+			parts[3] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=mask                     desc='The mask for the name of the lists to returned.' def='*'/>" + "<input name=listtype                 desc='The type of lists to be listed. Select ALL to list all lists.'values='";
+			parts[4] = SharePointConnectionBuilder.ListTemplateNames;
+			parts[5] = ",ALL' def='ALL'/>" + "<output name=title                   desc='The title of the list.'/>" + "<output name=version                 desc='The version of the list.'/>" + "<output name=url                     desc='The default URL of the list.' />" + "<output name=description             desc='The description of the list.' />" + "<output name=emailalias              desc='The email alias of the list.' />" + "<output name=id                      desc='The ID of the list.' />" + "<output name=imageurl                desc='The image URL of the list.' />" + "<output name=itemcount               desc='The number of items in the list.' />" + "<output name=item_deleted            desc='The last time an item was deleted from this list.' />" + "<output name=item_modified           desc='The last time an item was modified from this list.' />" + "<output name=sendtourl               desc='The send-to URL of the list.' />" + "<output name=basetemplate            desc='The base-template of the list.' />" + "<output name=created                 desc='The time when the list was created.' />" + "<output name=allowdeletion           desc='Whether items can be deleted.' />" + "<output name=allowmultiresponses     desc='True to allow multiple responses to the survey.' />" + "<output name=direction               desc='A string that contains LTR if the reading order is left-to-right, RTL if it is right-to-left, or None.' />" + "<output name=enableassignedtoemail   desc='True to enable assigned-to e-mail for the issues list.' />" + "<output name=enableattachments       desc='True to enable attachments to items in the list. Does not apply to document libraries.' />" + "<output name=enablemoderation        desc='True to enable Content Approval for the list.' />" + "<output name=enableversioning        desc='True to enable versioning for the list.' />" + "<output name=hidden                  desc='True to hide the list so that it does not appear on the Documents and Lists page, Quick Launch bar, Modify Site Content page, or Add Column page as an option for lookup fields.' />" + "<output name=multipledatalist        desc='True to specify that the list in a Meeting Workspace site contains data for multiple meeting instances within the site.' />" + "<output name=ordered                 desc='True to specify that the option to allow users to reorder items in the list is available on the Edit View page for the list.' />" + "<output name=showuser                desc='True to specify that names of users are shown in the results of the survey.' />" + "<output name=defaultviewurl          desc='A url to the default view for the list or library.' />" + "</mirorel:info>";
+			info = String.Concat(parts);
+			return info;
+		}
+		public void Execute(CommandArguments args) {
+			context = args;
+			// The mask and list type are stored in fields before the writer starts, because
+			// WriteBulk reads them during the callbacks.
+			this.mask = args.DL("mask");
+			this.listType = args.DL("listtype");
+			this.writer = new IOptionWriterGc((IJsonBulkWriter) this);
+			SharePointConnectionBuilder.WriteOptionsGc(args, this.writer);
+			bool skipPlatformClient = !StringHelper.b();
+			if (!skipPlatformClient) {
+				StringHelper.UL(args, null);
+				this.writer.Gc("UsePlatformHTTPClient=true");
+			}
+			// Hidden lists are requested too. Whether they are reported is left to the mask and
+			// type filter in WriteBulk.
+			this.writer.Gc("IncludeHidden=true");
+			// Clears lists queued by an earlier run of this instance so they are not written
+			// twice.
+			lists.Clear();
+			try {
+				writer.u();
+			}
+			catch(BatchException ex) {
+				SharePointConnectionBuilder.LogDiagnosticsGcWithException(args, this.writer, (Exception) ex);
+				// Unlike the group and permission activities, every BatchException here ends the
+				// call as a ClientException, so a failure never writes partial results.
+				throw new ClientException((Exception) ex);
+			}
+			SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
+			int index;
+			for(index = 0; index < lists.F(); index++) {
+				WriteList((ListInfo) lists.vS(index));
+			}
+		}
+		public void WriteNumberedBulk(int number, string text) {
+		}
+		/// <summary>
+		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
+		/// value the caller passed in.
+		/// </summary>
+		public void WriteBulkFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
+			try {
+				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+			}
+			catch(System.Exception) {
+			}
+		}
+		public void WriteBulkLabel(string label) {
+		}
+		public void WriteRowBulk(string value1, string value2, string value3, bool flag, string value4) {
+		}
+		public void WriteRowSet(string value1, string value2, string value3, string value4, string value5) {
+		}
+		public void WriteRowCounted(string value1, string value2, string value3, string value4, int count) {
+		}
+		public void WriteBulk(string id, int templateId, int flags, string title, string description, string created, string modified, int itemCount, string extra) {
+			// The numeric template id is turned into decimal text before the lookup, so template
+			// 101 is looked up as "101". Ids without a known name give null.
+			string templateName = SharePointConnectionBuilder.GetListTemplateName(string.Concat(templateId));
+			// A list is kept only when its title matches the mask. Unless listType is exactly
+			// "ALL", its template name must also equal listType exactly. A list whose template has
+			// no known name is dropped whenever a specific type is asked for. Both comparisons are
+			// case-sensitive.
+			bool skip = !PatternMatcher.G(title, this.mask) || (!"ALL".Equals(this.listType) && (templateName == null || !templateName.Equals(this.listType)));
+			if (!skip) {
+				ListInfo info;
+				// The arguments are positional and must follow the ListInfo constructor order.
+				// Moving one silently shifts every later value into the wrong property.
+				// DefaultViewUrl is read twice because it fills both Url and DefaultViewUrl.
+				// Values taken from the writer are read during this callback, so they belong to
+				// the list being reported now.
+				info = new ListInfo(title, this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("Version")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("DefaultViewUrl")), description, this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("EmailAlias")), id, this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("ImageUrl")), string.Concat(itemCount), SharePointConnectionBuilder.NormalizeDateString(this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("LastDeleted"))), SharePointConnectionBuilder.NormalizeDateString(modified), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("SendToLocation")), templateName, SharePointConnectionBuilder.NormalizeDateString(created), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("AllowDeletion")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("AllowMultiResponses")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("Direction")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("EnableAssignedToEmail")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("EnableAttachments")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("EnableModeration")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("EnableVersioning")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("Hidden")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("MultipleDataList")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("Ordered")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("ShowUser")), this.writer.GV(SharePointConnectionBuilder.BuildXPathAttribute("DefaultViewUrl")));
+				lists.Add(info);
+			}
+		}
+		public void WriteBulkPair(string name, string value) {
+		}
+		public void WriteBulkQuad(string value1, string value2, string value3, string value4) {
+		}
+		private void WriteList(ListInfo info) {
+			// A null entry is skipped and adds nothing.
+			bool present = !(info == null);
+			if (!present) {
+				return ;
+			} else {
+				context.LD("title", info.Title);
+				context.LD("version", info.Version);
+				context.LD("url", info.Url);
+				// The URL is written a second time under "rss:link".
+				context.LD("rss:link", info.Url);
+				context.LD("description", info.Description);
+				context.LD("emailalias", info.EmailAlias);
+				context.LD("id", info.Id);
+				context.LD("imageurl", info.ImageUrl);
+				context.LD("itemcount", info.ItemCount);
+				context.LD("item_deleted", info.LastItemDeleted);
+				context.LD("item_modified", info.LastItemModified);
+				context.LD("sendtourl", info.SendToUrl);
+				context.LD("basetemplate", info.BaseTemplate);
+				context.LD("created", info.Created);
+				context.LD("allowdeletion", info.AllowDeletion);
+				context.LD("allowmultiresponses", info.AllowMultipleResponses);
+				context.LD("direction", info.Direction);
+				context.LD("enableassignedtoemail", info.EnableAssignedToEmail);
+				context.LD("enableattachments", info.EnableAttachments);
+				context.LD("enablemoderation", info.EnableModeration);
+				context.LD("enableversioning", info.EnableVersioning);
+				context.LD("hidden", info.Hidden);
+				context.LD("multipledatalist", info.MultipleDataList);
+				context.LD("ordered", info.Ordered);
+				context.LD("showuser", info.ShowUser);
+				context.LD("defaultviewurl", info.DefaultViewUrl);
+				// Lv receives the title and the description of each list after all of its named
+				// values have been set.
+				context.Lv(info.Title, info.Description);
+				return ;
+			}
+		}
+		private EventQueue lists = new EventQueue();
+	}
+
+
+/// <summary>
+/// Holds one site list between WriteBulk and WriteList. Every value is kept as text, and all fields
+/// start as empty strings.
+/// </summary>
+internal sealed class ListInfo {
+		public string Title = "";
+		public string Version = "";
+		public string Url = "";
+		public string Description = "";
+		public string EmailAlias = "";
+		public string Id = "";
+		public string ImageUrl = "";
+		public string ItemCount = "";
+		public string LastItemDeleted = "";
+		public string LastItemModified = "";
+		public string SendToUrl = "";
+		public string BaseTemplate = "";
+		public string Created = "";
+		public string AllowDeletion = "";
+		public string AllowMultipleResponses = "";
+		public string Direction = "";
+		public string EnableAssignedToEmail = "";
+		public string EnableAttachments = "";
+		public string EnableModeration = "";
+		public string EnableVersioning = "";
+		public string Hidden = "";
+		public string MultipleDataList = "";
+		public string Ordered = "";
+		public string ShowUser = "";
+		public string DefaultViewUrl = "";
+		internal ListInfo() {
+		}
+		internal ListInfo(string title, string version, string url, string description, string emailAlias, string id, string imageUrl, string itemCount, string lastItemDeleted, string lastItemModified, string sendToUrl, string baseTemplate, string created, string allowDeletion, string allowMultipleResponses, string direction, string enableAssignedToEmail, string enableAttachments, string enableModeration, string enableVersioning, string hidden, string multipleDataList, string ordered, string showUser, string defaultViewUrl) {
+			this.Title = title;
+			this.Version = version;
+			this.Url = url;
+			this.Description = description;
+			this.EmailAlias = emailAlias;
+			this.Id = id;
+			this.ImageUrl = imageUrl;
+			this.ItemCount = itemCount;
+			this.LastItemDeleted = lastItemDeleted;
+			this.LastItemModified = lastItemModified;
+			this.SendToUrl = sendToUrl;
+			this.BaseTemplate = baseTemplate;
+			this.Created = created;
+			this.AllowDeletion = allowDeletion;
+			this.AllowMultipleResponses = allowMultipleResponses;
+			this.Direction = direction;
+			this.EnableAssignedToEmail = enableAssignedToEmail;
+			this.EnableAttachments = enableAttachments;
+			this.EnableModeration = enableModeration;
+			this.EnableVersioning = enableVersioning;
+			this.Hidden = hidden;
+			this.MultipleDataList = multipleDataList;
+			this.Ordered = ordered;
+			this.ShowUser = showUser;
+			this.DefaultViewUrl = defaultViewUrl;
+		}
+	}
+
+
+/// <summary>
+/// Lists role assignments through a REST GET. It covers either a whole list or one item of it.
+/// </summary>
+internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
+		private CommandArguments context;
+		public void Execute(CommandArguments args) {
+			this.context = args;
+			SoapResponseParser parser = new SoapResponseParser((IParseListener) this, false);
+			SharePointConnector connector = new SharePointConnector(args, parser);
+			connector.Configure();
+			string listName = args.DL("listname");
+			string itemId = args.DL("itemid");
+			// The list name is required. The item id is optional.
+			bool ok = !StringHelper.GD(listName);
+			if (!ok) {
+				throw ErrorMessages.CreateError("SharePointException", "An list name must be specified.", new object[0]);
+			}
+			string url;
+			ok = !StringHelper.GD(itemId);
+			// With no item id, the request targets the list's roleassignments. With an item id, it
+			// targets the item's roleassignments. Both list name and item id pass through
+			// EncodePlusSigns.
+			if (!ok) {
+				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments", connector.EncodePlusSigns(new string[] {
+					listName
+				}));
+			} else {
+				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments", connector.EncodePlusSigns(new string[] {
+					listName, 
+					itemId
+				}));
+			}
+			connector.ExecuteRequest(args, url, "GET", null);
+			// Errors collected by the parser during the request are rethrown here after it has
+			// finished.
+			ok = parser.GetError() == null;
+			if (!ok) {
+				throw parser.GetError();
+			}
+		}
+		public string GetInfoXml() {
+			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=principalid                    desc='The ID of the roleassignment.' />" + "<output name=memberdeferred                 desc='' />" + "<output name=roledifinitionbindingsdeferred desc='' />" + "</mirorel:info>";
+			return info;
+		}
+		/// <summary>
+		/// Handles one role assignment entry. Only the principal id and the two nested entries are
+		/// used, and every other property is ignored.
+		/// </summary>
+		public void WriteRoleAssignments(ParsedEntry entry) {
+			int index;
+			for(index = 0; index < entry.propertyNames.F(); index++) {
+				string name = (string) entry.propertyNames.vS(index);
+				object value = entry.propertyValues.vS(index);
+				bool notMatch = !StringHelper.sN("principalid", name);
+				if (!notMatch) {
+					this.context.LD("principalid", (string) value);
+				} else {
+					notMatch = !StringHelper.sN("member", name);
+					if (!notMatch) {
+						// The member and roledefinitionbindings values are cast to ParsedEntry,
+						// and only their editUri is kept. If the value is not a ParsedEntry, the
+						// cast throws InvalidCastException.
+						this.context.LD("memberdeferred", ((ParsedEntry) value).editUri);
+					} else {
+						notMatch = !StringHelper.sN("roledefinitionbindings", name);
+						if (!notMatch) {
+							this.context.LD("roledefinitionbindingsdeferred", ((ParsedEntry) value).editUri);
+						}
+					}
+				}
+			}
+			this.context.Qy();
+		}
+	}
+
+
+/// <summary>
+/// Lists permissions for a web or a list through an IOptionWriterJs. The writer reports each entry
+/// through AddPermission, and the rows are written after the call returns.
+/// </summary>
+internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCallback {
+		private IOptionWriterJs writer;
+		private CommandArguments context;
+		public string GetInfoXml() {
+			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=objectname            desc='A string that contains the name of the list or site.' />" + "<input name=objecttype            desc='A string that specifies either List or Web.' />" + "<output name=memberid             desc='The ID of the permission.' />" + "<output name=mask                 desc='A 32-bit integer in 0x00000000 format that represents a Microsoft.SharePoint.SPRights value and defines the permission. Use the pipe symbol (|) in C# or Or in Microsoft Visual Basic to delimit values when creating a custom permission mask that combines permissions.'/>" + "<output name=memberisuser         desc='Indicate whether it is the permission for user.' />" + "<output name=memberglobal       desc='Indicate whether it is the permission for group.' />" + "<output name=rolename             desc='A string that contains the name of the site group, the name of the cross-site group, or the user name (DOMAIN\\User_Alias) of the user to whom the permission applies.' />" + "</mirorel:info>";
+			return info;
+		}
+		public void Execute(CommandArguments args) {
+			this.context = args;
+			string objectName = args.DL("objectName");
+			string objectType = args.DL("objectType");
+			// objectType must match "web" or "list" according to sN. Any other value, including an
+			// empty one, fails before a writer is created.
+			bool ok = StringHelper.sN("web", objectType) || StringHelper.sN("list", objectType);
+			if (!ok) {
+				throw ErrorMessages.CreateError("SharePointException", "An ObjectType value must be one of web/list.", new object[0]);
+			}
+			// An object name is required only for lists. A web request may leave it empty.
+			ok = !StringHelper.GD(objectName) || !StringHelper.sN("list", objectType);
+			if (!ok) {
+				throw ErrorMessages.CreateError("SharePointException", "An ObjectName must be specified when the ObjectType is list.", new object[0]);
+			}
+			this.writer = new IOptionWriterJs((IPermissionCallback) this);
+			SharePointConnectionBuilder.WriteOptionsJs(args, this.writer);
+			try {
+				writer.r(objectName, objectType);
+			}
+			catch(BatchException ex) {
+				SharePointConnectionBuilder.LogDiagnosticsJsWithException(args, this.writer, (Exception) ex);
+				// Ignorable errors fall through. The permissions collected up to that point are
+				// still written below.
+				SharePointConnectionBuilder.ThrowUnlessIgnorable((Exception) ex);
+			}
+			SharePointConnectionBuilder.LogDiagnosticsJs(args, this.writer);
+			// Iterates by hand with the same dispose-on-exit pattern foreach uses. The finally
+			// block disposes the enumerator only if it implements IDisposable.
+			IEnumerator enumerator = permissions.GetEnumerator();
+			try {
+				PermissionEntry entry;
+				while(enumerator.MoveNext()) {
+					entry = (ObjectPermissionsActivity.PermissionEntry) enumerator.Current;
+					this.context.LD("MemberID", entry.MemberId);
+					// The mask is written as decimal text, not in the hex form the schema
+					// describes. For example, 0x00000001 is written as "1". The two flags are
+					// written as "True" or "False".
+					this.context.LD("Mask", String.Concat(entry.Mask));
+					this.context.LD("MemberIsUser", String.Concat(entry.MemberIsUser));
+					this.context.LD("MemberGlobal", String.Concat(entry.MemberGlobal));
+					this.context.LD("RoleName", entry.RoleName);
+					this.context.Qy();
+				}
+			}
+			finally {
+				System.IDisposable disposable = enumerator as System.IDisposable;
+				ok = disposable == null;
+				if (!ok) {
+					disposable.Dispose();
+				}
+			}
+		}
+		public void OnStatus(int code, string message) {
+		}
+		/// <summary>
+		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
+		/// value the caller passed in.
+		/// </summary>
+		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
+			try {
+				accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
+			}
+			catch(System.Exception) {
+			}
+		}
+		public void OnMessage(string message) {
+		}
+		public void AddPermission(string memberId, int mask, bool memberIsUser, bool memberGlobal, string roleName) {
+			PermissionEntry entry;
+			entry = new PermissionEntry();
+			entry.MemberId = memberId;
+			entry.Mask = mask;
+			entry.MemberIsUser = memberIsUser;
+			entry.MemberGlobal = memberGlobal;
+			entry.RoleName = roleName;
+			this.permissions.Add(entry);
+		}
+		/// <summary>
+		/// The queue is never cleared, so running Execute twice on one instance writes the first
+		/// run's entries again.
+		/// </summary>
+		private EventQueue permissions = new EventQueue();
+		internal sealed class PermissionEntry {
+			public string MemberId;
+			public int Mask;
+			public bool MemberIsUser;
+			public bool MemberGlobal;
+			public string RoleName;
+		}
+	}
+
+
+/// <summary>
+/// Lists picture library items through the shared item listing. It adds image URLs, file size and
+/// type, and the check-in comment.
+/// </summary>
+internal class ListPicturesActivity : ListItemsActivity, ConnectionCommandBase {
+		protected internal override string GetInfoXml() {
+			string info;
+			string[] parts = new string[5];
+			parts[0] = "<mirorel:info desc='Lists the pictures in a picture library.'>";
+			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
+			parts[3] = SharePointConnectionBuilder.ListInputSchema;
+			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\t  desc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder       desc='The subfolder url of the list. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=filter          desc='The filter used to search the items. Use CAML query string.'/>" + "<input name=maxresults      desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title          desc='The title of the item.'/>" + "<output name=id             desc='The ID of the item.' />" + "<output name=modifiedby     desc='The person who modified the image.'/>" + "<output name=createdby      desc='The person who created the image.'/>" + "<output name=created        desc='The date when the image was created.'/>" + "<output name=modified       desc='The date when the image was modified.'/>" + "<output name=version        desc='The version of the image.'/>" + "<output name=contenttype    desc='The content type of the image.'/>" + "<output name=webimageurl    desc='The web image URL.' />" + "<output name=filesize       desc='The file size of the image.' />" + "<output name=filetype       desc='The file type of the image.' />" + "<output name=checkincomment desc='The comments, if any, added to the image when it was checked in.' />" + "<output name=sourceurl      desc='The source URL of the image.' />" + "</mirorel:info>";
+			info = String.Concat(parts);
+			return info;
+		}
+		protected internal override string GetDefaultFields() {
+			// Unlike the document and link lists, this field list has no leading comma.
+			String fields = "_SourceUrl,File_x0020_Size,File_x0020_Type,_CheckinComment";
+			return fields;
+		}
+		protected internal override void SetItemField(CommandArguments args, string field, string value) {
+			base.SetItemField(args, field, value);
+			// EncodedAbsUrl is not in the default field list above, but it is still mapped to
+			// webimageurl whenever it is present among the item fields.
+			bool notMatch = !field.Equals("EncodedAbsUrl");
+			if (!notMatch) {
+				args.LD("webimageurl", value);
+			} else {
+				notMatch = !field.Equals("_SourceUrl");
+				if (!notMatch) {
+					args.LD("sourceurl", value);
+				} else {
+					// As in the document list, size and check-in comment go through
+					// ParseLookupValue, while the file type and both URLs are passed on unchanged.
+					notMatch = !field.Equals("File_x0020_Size");
+					if (!notMatch) {
+						args.LD("filesize", ListItemsActivity.ParseLookupValue(value));
+					} else {
+						notMatch = !field.Equals("File_x0020_Type");
+						if (!notMatch) {
+							args.LD("filetype", value);
+						} else {
+							notMatch = !field.Equals("_CheckinComment");
+							if (!notMatch) {
+								args.LD("checkincomment", ListItemsActivity.ParseLookupValue(value));
+							}
+						}
+					}
+				}
+			}
+		}
+	}
+}

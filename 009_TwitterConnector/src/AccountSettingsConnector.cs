@@ -1,0 +1,129 @@
+using System;
+
+namespace Twitter.Connector
+{
+	internal class AccountSettingsConnector : TwitterConnectorBase, ICommand {		
+		/// <summary>
+		/// Any failure during the load is rethrown as an ApiException built from the original
+		/// exception.
+		/// </summary>
+		public void k(IOperationContext context) {
+			Connection = context;
+			try {
+				this.LoadSettings(Connection.Wu());
+			} catch(Exception ex) {
+				throw new ApiException(StringHelper.KL(ex));
+			}
+		}
+		
+		/// <summary>
+		/// Authentication has to be configured first, because it creates the requester that
+		/// ExecuteRequest relies on.
+		/// </summary>
+		private void LoadSettings(ExecutionContext2 executionContext) {
+			ConfigureAuthentication();
+
+			string url = "https://api.twitter.com/1.1/account/settings.json";
+			
+			RequestInfo info = new RequestInfo(executionContext);
+			RequestBuilder builder = new RequestBuilder(info);
+			
+			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
+
+			// Settings come back as one JSON object, so the root /json is used as the row path.
+			RunJsonQuery(response, "/json", builder.j());
+		}
+		
+		public string I() {
+			TextBuilder builder = new TextBuilder();
+			builder.Ft("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
+			builder.Ft(AuthInputs);	
+			builder.Ft(CommonInputs);
+			builder.Ft(AccountSettingsSchema(""));
+			builder.Ft("</mirorel:info>");
+			string info = builder.ToString();
+			return info;
+		}
+	}			
+			
+	/// <summary>
+	/// Lists the advertising accounts. GetAccountId also runs this operation to find a default
+	/// account id.
+	/// </summary>
+	internal class AdsAccountsConnector : TwitterConnectorBase, ICommand {
+		internal static char[] Delimiters;
+
+		public void k(IOperationContext context) {
+			Connection = context;
+			try {
+				LoadAccounts(Connection.Wu());
+			} catch(Exception ex) {
+				throw new ApiException(StringHelper.KL(ex));
+			}
+		}
+		private void LoadAccounts(ExecutionContext2 executionContext) {
+			ConfigureAuthentication();
+			string url = "https://ads-api.twitter.com/6/accounts/";
+			
+			RequestInfo info = new RequestInfo(executionContext);
+			RequestBuilder builder = new RequestBuilder(info);
+			
+			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
+
+			// Accounts sit in the data array of the response, so rows are read from /json/data.
+			RunJsonQuery(response, "/json/data", builder.j());
+		}
+
+		public string I() {
+			string info = "";
+			return info;
+		}
+	}
+	
+	/// <summary>
+	/// Lists the audiences for one advertising account; it implements IResumable so that paged
+	/// reads can carry the account id across calls.
+	/// </summary>
+	internal class AvailableAudiencesConnector : TwitterConnectorBase, ICommand, IResumable {
+		private string accountId;
+		public void k(IOperationContext context) {
+			Connection = context;
+			try {
+				this.LoadAudiences(Connection.Wu());
+			} catch(Exception ex) {
+				throw new ApiException(StringHelper.KL(ex));
+			}
+		}
+
+		private void LoadAudiences(ExecutionContext2 executionContext) {
+			ConfigureAuthentication();
+			// The account id must be resolved before the URL is built, because it forms one
+			// segment of the path.
+			accountId = GetAccountId(Connection);
+			string url = "https://ads-api.twitter.com/6/insights/accounts/" + accountId + "/available_audiences"; 
+			
+			RequestInfo info = new RequestInfo(executionContext);
+			RequestBuilder builder = new RequestBuilder(info);
+			
+			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
+
+			RunPagedQuery(response, "/json/data", builder.j(), this);
+		}
+		
+		/// <summary>
+		/// Stores the resolved account id in the context so that a resumed page targets the same
+		/// account.
+		/// </summary>
+		public void Iy(IOperationContext context) {
+			context.yL("accountId", accountId);
+	        context.Ws();
+	    }
+	    public void Ie(IResultSink<ExecutionContext2> sink) {
+	    }
+		
+		public string I() {
+			string info = "";
+			return info;
+		}
+	}
+}

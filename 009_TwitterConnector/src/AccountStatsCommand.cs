@@ -1,0 +1,356 @@
+using System;
+using System.Data.SqlTypes;
+using System.Security.Cryptography.X509Certificates;
+using System.Net.Mail;
+using EvdeFen.CLR.ServiceInterface.Entry;
+using EvdeFen.CLR.Entry.ServiceBase;
+using EvdeFen.CLR.Entry.XMLSource;
+using EvdeFen.CLR.XMLSource.XmlClient;
+using EvdeFen.CLR.Entry.CBinSource;
+using EvdeFen.CLR.Entry.JSONSource;
+using EvdeFen.CLR.SplitSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.Entry;
+using EvdeFen.CLR.EvdeFenSecurity;
+using EvdeFen.CLR.Memory.XmlClient;
+using EvdeFen.CLR.Utilities.XmlClient;
+using EvdeFen.CLR.Communication.XmlClient;
+using EvdeFen.CLR.Dependencies;
+using EvdeFen.Twitter.Schema;
+namespace Twitter.Connector {
+/// <summary>
+/// Reads statistics for one ad entity type over a window of at most seven days and turns each
+/// time-series response row into one output row per time bucket.
+/// </summary>
+internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
+{
+    private ItemBag requestParams;
+    private string[] metrics;
+    private string granularity;
+    private string accountId;
+    /// <summary>
+    /// The minutes and seconds are fixed to zero, so every window bound sent to the API falls on a
+    /// whole hour.
+    /// </summary>
+    private string timeFormat = "yyyy-MM-dd\'T\'HH:00:00Z";
+    private int rowCount = 0;
+    /// <summary>
+    /// Rows collected by StoreRow during RunQuery; QueryStats emits them only after the whole
+    /// response has been parsed.
+    /// </summary>
+    private IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
+    public AccountStatsCommand()
+      : base()
+    {
+      requestParams = new ItemBag();
+    }
+    public void Execute(IOperationContext context)
+      {
+      Connection = context;
+      try
+        {
+        QueryStats(Connection.Wu());
+      } catch(Exception ex) {
+      throw new ApiException(StringHelper.KL(ex));}
+
+      }
+    /// <summary>
+    /// Looks up the ad accounts and returns the timezone of the selected account. As a side effect
+    /// it fills accountId with the first account's id when none was given.
+    /// </summary>
+    private string GetAccountTimezone()
+    {
+      ExecutionContext2[] accounts = Connection.yv(new AdsAccountsConnector(), Connection.Wu());
+      // A list with no accounts leaves no id to fall back on, so the command stops here.
+      if (accounts.Length == 0)
+      	throw ErrorMessages.CreateException("500","You must specify the AccountID connection property.", new object[0]);
+      if (StringHelper.Ry(accountId))
+        accountId = accounts[0].LL("id");
+      // HOUR granularity never needs a timezone, so an empty string is returned for it. With
+      // several accounts and no id match, the result is also empty.
+      if (!StringHelper.PB(granularity,"HOUR"))
+        if (accounts.Length == 1)
+          return accounts[0].LL("timezone");
+        else
+          for (int i = 0; i < accounts.Length; i++) 
+            if (!StringHelper.Ry(accounts[i].LL("id")) && accounts[i].LL("id").Equals(accountId)) 
+              return accounts[i].LL("timezone");
+      return "";
+    }
+
+    private void QueryStats(ExecutionContext2 input)
+      {
+      this.ConfigureAuthentication();
+      string timezone = "";
+      granularity = Connection.WQ("granularity");
+      accountId = Connection.WQ("accountId");
+      string url;
+      string entityIds = "";
+      string entity = "";
+      // The account lookup is needed when accountId is blank, so that the default account gets
+      // filled in, or when a timezone is needed to align DAY or TOTAL windows.
+      if(StringHelper.Ry(accountId) || !StringHelper.PB(granularity,"HOUR"))
+        {
+        timezone = this.GetAccountTimezone();
+        }
+      url = "https://ads-api.twitter.com/6/stats/accounts/" + accountId;
+      metrics = StringHelper.et(Connection.WQ("metrics"),",");
+      entityIds = Connection.WQ("entityId");
+      entity = Connection.WQ("entity");
+      // When both entity fields are empty, the statistics are for the account itself. Giving only
+      // one of them is rejected.
+      if(StringHelper.Ry(entityIds) && StringHelper.Ry(entity))
+        {
+        entityIds = accountId;
+        entity = "ACCOUNT";
+        }
+      else if(StringHelper.Ry(entityIds) || StringHelper.Ry(entity))
+        {
+        throw ErrorMessages.CreateException("500","You must specify the Entity and EntityId fields.", new object[0]);
+        }
+      TextBuilder overflow = new TextBuilder();
+      // A paging token of the form "ids|..." replaces the requested ids with the overflow left by
+      // the previous page.
+      if(!StringHelper.Ry(Connection.WQ("rows@next")))
+        {
+        entityIds = StringHelper.et(Connection.WQ("rows@next"),"|")[0];
+        }
+      // A list such as ('a','b') is split on commas and each quote pair is stripped. The first 19
+      // ids go into this request and the rest carry over as the next page.
+      if (entityIds.StartsWith("(")) {
+      string[] ids = StringHelper.et(StringHelper2.N(entityIds, 1, entityIds.Length - 1), ",");
+      TextBuilder current = new TextBuilder();
+      for (int i = 0; i < ids.Length; i++) { 
+        string id = ids[i].Substring(1, ids[i].Length - 2);
+        if (i < 19)
+          current.Ft((0 == current.q() ? id : "," + id));
+        else
+          overflow.Ft((0 == overflow.q() ? id : "," + id));
+        }
+      entityIds = current.ToString();
+      }
+      requestParams.E("entity_ids", entityIds);
+      requestParams.E("entity", entity);
+      // Must run before GetMetricGroups, because StatusSchema also writes start_time and end_time
+      // into requestParams.
+      DateTimeValue startTime = StatusSchema(timezone);
+      requestParams.E("granularity", granularity);
+      requestParams.E("metric_groups", GetMetricGroups(entity, startTime));
+      requestParams.E("placement", Connection.WQ("placement"));
+      RequestInfo request = new RequestInfo(input);
+      RequestBuilder builder = new RequestBuilder(request);
+      string response = ExecuteRequest(builder,request,input,"GET",url,requestParams,null);
+      ItemBag mappings = new ItemBag();
+      mappings.E("/json/request/params/start_time","start_time");
+      mappings.E("/json/request/params/end_time","end_time");
+      mappings.E("/json/request/params/entity","entitytype");
+      mappings.E("/json/request/params/placement","placement");
+      RunQuery(response, "/json/data", builder.j(), this, mappings);
+      // Clears the current row so that stale values from the last parsed record do not leak into
+      // the emitted rows.
+      Connection.Wn().LH(null);
+      for(int i = 0; i < rows.w(); i++)
+        {
+        ExecutionContext2 row = rows.DH(i);
+        string[] names = row.WZ();
+        for(int n = 0; n < names.Length; n++)
+          {
+          if(!StringHelper.PB(names[n],"json:repeatelementorder"))
+            {
+            Connection.yL(names[n],row.LL(names[n]));
+            }
+          }
+        // Only the last row carries the overflow ids, so the caller can request the remaining
+        // entities as the next page.
+        if(i == rows.w()-1 && overflow.q() > 0)
+          Connection.yL("nextpage", overflow.ToString());
+        Connection.Ws();
+
+        }
+      }
+    /// <summary>
+    /// Resolves the start and end bounds. A missing side is set seven days from the other one, and
+    /// both missing means the last seven days up to now.
+    /// </summary>
+    public DateTimeValue StatusSchema(string timezone)
+      {
+      string start = Connection.WQ("starttime");
+      string end = Connection.WQ("endtime");
+      DateTimeValue startTime;
+      DateTimeValue endTime;
+      DateTimeValue result;
+      if(StringHelper.Ry(start) && StringHelper.Ry(end))
+        {
+        endTime = DateTimeValue.U();
+        startTime = DateTimeValue.U();
+        startTime.Y( -7);
+        }
+      else if(!StringHelper.Ry(start) && StringHelper.Ry(end))
+        {
+        startTime = DateTimeValue.N(start,false,true);
+        endTime = DateTimeValue.N(start,false,true);
+        endTime.Y(7);
+        }
+      else if(StringHelper.Ry(start) && !StringHelper.Ry(end))
+        {
+        endTime = DateTimeValue.N(end,false,true);
+        startTime = DateTimeValue.N(end,false,true);
+        startTime.Y( -7);
+        }
+      else
+        {
+        startTime = DateTimeValue.N(start,false,true);
+        endTime = DateTimeValue.N(end,false,true);
+        }
+      // The window may not be longer than seven days.
+      if(endTime.f(startTime,0) > 7) 
+      	throw ErrorMessages.CreateException("500", "Time window must not exceed 7 days. Please correct the values of StartTime and EndTime fields.", new object[0]);
+      // When a timezone is known, the bounds are shifted into it and then truncated, so they line
+      // up with that account's day boundaries.
+      if(!StringHelper.Ry(timezone))
+        {
+        startTime = DateTimeValue.Y(startTime,timezone);
+        endTime = DateTimeValue.Y(endTime,timezone);
+        startTime = DateTimeValue.l(startTime.M(),timezone);
+        endTime = DateTimeValue.l(endTime.M(),timezone);
+        }
+      requestParams.E("start_time",startTime.Ax(timeFormat));
+      requestParams.E("end_time",endTime.Ax(timeFormat));
+      return result = startTime;
+      }
+    /// <summary>
+    /// Chooses the metric groups that are valid for the entity type. Any other entity string throws
+    /// an error.
+    /// </summary>
+    private string GetMetricGroups(string entity,DateTimeValue startTime)
+      {
+      // Lifetime-value conversion metrics are requested only for windows that start after this
+      // fixed instant.
+      DateTimeValue cutoff = DateTimeValue.T(1436832000,false);
+      bool lifetimeValue = false;
+      string groups;
+      if(startTime.AH(cutoff) > 0) 
+      	lifetimeValue = true;
+      if(StringHelper.PB(entity,"ACCOUNT"))
+        {
+        return groups = "ENGAGEMENT";
+        }
+      else if(StringHelper.PB(entity,"FUNDING_INSTRUMENT"))
+        {
+        return groups = "ENGAGEMENT,BILLING";
+        }
+      else if(StringHelper.PB(entity,"CAMPAIGN"))
+        {
+        return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
+        }
+      else if(StringHelper.PB(entity,"LINE_ITEM"))
+        {
+        return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
+        }
+      else if(StringHelper.PB(entity,"PROMOTED_TWEET"))
+        {
+        return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
+        }
+      else if(StringHelper.PB(entity,"ORGANIC_TWEET"))
+        {
+        return groups = "ENGAGEMENT,VIDEO";
+        }
+      throw ErrorMessages.CreateException("500","You have specified an invalid entity. Please refer to documentation for available entities.", new object[0]);
+      }
+
+    /// <summary>
+    /// Called once for each parsed record. For DAY or HOUR granularity, each metric holds a
+    /// comma-separated series, and every index in that series becomes its own row.
+    /// </summary>
+    public void EmitRows(IOperationContext context)
+      {
+      string start = context.Wn().LL("start_time");
+      string end = context.Wn().LL("end_time");
+      if(!StringHelper.PB(granularity,"TOTAL"))
+        {
+        ExecutionContext2 current = context.Wn();
+        ItemBag values = new ItemBag();
+        string[] names = metrics;
+        for(int i = 0; i < names.Length; i++)
+          {
+          string name = names[i];
+          string raw = current.LL(name);
+          if(!StringHelper.Ry(raw))
+            {
+            string[] parts = StringHelper.et(current.LL(name),",");
+            values.E(name,parts);
+            current.LH(name);
+            // rowCount is set from the first non-empty metric on the first record and then kept
+            // for later records. All series are expected to have the same length, and a shorter
+            // one would overrun its index.
+            if(rowCount == 0)
+              {
+              rowCount = parts.Length;
+              }
+            }
+          }
+        string id = current.LL("id");
+        for(int index = 0; index < rowCount; index++)
+          {
+          names = metrics;
+          for(int i = 0; i < names.Length; i++)
+            {
+            string name = names[i];
+            string[] parts = (string[])values.q(name);
+            if(parts != null)
+              context.yL(name,parts[index]);
+            }
+          context.yL("id",id);
+          // Bucket bounds count forward from the window start: with DAY, index 2 covers start+2d
+          // through start+3d; otherwise the step is one hour.
+          DateTimeValue rowStart = DateTimeValue.B(start);
+          DateTimeValue rowEnd = DateTimeValue.B(start);
+          if(StringHelper.PB(granularity,"DAY"))
+            {
+            rowStart.Y(index);
+            rowEnd.Y(index + 1);
+            }
+          else
+            {
+            rowStart.V(index);
+            rowEnd.V(index + 1);
+            }
+          context.yL("StartTime",rowStart.ToString());
+          context.yL("EndTime",rowEnd.ToString());
+          this.AddEntityColumns(context);
+          this.StoreRow();
+          }
+        }
+      else
+        {
+        context.yL("StartTime",start);
+        context.yL("EndTime",end);
+        this.AddEntityColumns(context);
+        this.StoreRow();
+        }
+      }
+    private void AddEntityColumns(IOperationContext context)
+      {
+      context.yL("AccountId",accountId);
+      context.yL("Entity",(string)requestParams.q("entity"));
+      context.yL("Placement",(string)requestParams.q("placement"));
+      context.yL("Granularity",(string)requestParams.q("granularity"));
+      }
+
+    private void StoreRow()
+      {
+      ExecutionContext2 row = Connection.WA();
+      StringHelper.gI(Connection.Wn(),row,false);
+      rows.Add(row);
+      }
+
+    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+      {
+      }
+    public string Describe()
+      {
+      string info = "";
+      return info;
+      }
+    }
+}

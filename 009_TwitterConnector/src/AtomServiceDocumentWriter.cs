@@ -1,0 +1,156 @@
+using System;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+	/// Base class for OData services file
+	/// </summary>
+	internal class AtomServiceDocumentWriter : xPl
+	{
+		/// <summary>
+		/// Writes last part of results
+		/// </summary>
+		public override void WriteServiceDocument(ExecutionContext pResult)
+		{
+            if (!bms)
+                InitializeService(pResult);
+            WriteWorkspaceEnd();
+            WW(pResult);
+		}
+
+
+		/// <summary>
+		/// Writes one object containing the results
+		/// </summary>
+		public override void WriteResourceEntry(ExecutionContext pResult, Item pRow)
+		{
+			if (!bms)
+				InitializeService(pResult);
+
+            if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
+            {
+				this.WriteCollectionEntry(pRow.h("odata:name"));
+            }
+            else if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) 
+				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.r >= P)
+            {
+				this.WriteWorkspaceItem("metadata:singleton", pRow.h("odata:name"));
+            }
+
+	        WW(pResult);
+		}
+
+        protected internal virtual void WriteServiceHeader(string pDefaultName)	
+        {
+            F.Ft("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+            F.Ft("<service xml:base=\"");
+            if (pDefaultName == null)
+            {
+                pDefaultName = "Default";
+            }
+            F.Ft(this.BaseUri);
+            F.Ft("\" ");
+            F.Ft("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+            F.Ft("xmlns:app=\"http://www.w3.org/2007/app\" ");
+            if (this.r >= P)
+            {
+                F.Ft("xmlns:metadata=\"").Ft("http://docs.oasis-open.org/odata/ns/metadata").Ft("\" ");
+                F.Ft("metadata:context=\"$metadata\" ");
+            }
+            F.Ft("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+            F.Ft(Y + "<workspace>\r\n");
+            F.Ft(bmo + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
+        }
+
+        protected internal virtual void WriteCollectionEntry(string pCollection)
+		{
+			WriteWorkspaceItem("collection", pCollection);
+		}
+
+        protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
+		{
+            F.Ft(bmo+"<"+pType+" href=\"");
+            F.Ft(Helpers.o(pCollection));
+            F.Ft("\">\r\n");
+            F.Ft(bmp + "<atom:title>");
+            F.Ft(Helpers.o(pCollection));
+            F.Ft("</atom:title>\r\n");
+            F.Ft(bmo + "</" + pType + ">\r\n");
+		}
+
+        protected internal virtual void WriteWorkspaceEnd()
+		{
+			F.Ft(Y+"</workspace>\r\n</service>\r\n");
+		}
+
+        protected internal void InitializeService(ExecutionContext pResult)
+        {
+            bms = true;
+            Item data = pResult.PeekOutput();
+            this.BaseUri = data.h("rss:link");
+            if (data != null && data.h("odata:link") != null)
+            {
+                this.BaseUri = data.h("odata:link");
+                if (this.BaseUri == null)
+                {
+                    this.BaseUri = "";
+                }
+                int x1 = this.BaseUri.IndexOf(".rsc");
+                if (x1 > -1)
+                {
+                    this.BaseUri = StringHelper2.N(this.BaseUri, 0, x1 + 4) + "/";
+                }
+
+				string db = xmo.o(SessionFactory.M());
+				if (!StringHelper.Ry(db))
+				{
+					this.BaseUri = this.BaseUri + "@" + db + "/";
+				}
+            }
+
+            WriteServiceHeader(bmv);
+            WW(pResult);
+        }
+
+        protected internal override string GetContentType(ExecutionContext pResult)
+        {
+            Item output = pResult.PeekOutput();
+            string fo = output.h("odata:format");
+            string contentType;
+            if (Helpers.X(fo))
+            {
+                String accept = pResult.GetItem("").h("Accept");
+                if (!Helpers.X(accept))
+                {
+                    if (accept.IndexOf("application/xml") > -1 || accept.IndexOf("application/atom+xml") > -1)
+                    {
+                        contentType = "application/xml;charset=utf-8";
+                    }
+                    else
+                    {
+                        contentType = "application/atomsvc+xml;charset=utf-8";
+                    }
+
+                }
+                else
+                {
+                    contentType = "application/atomsvc+xml;charset=utf-8";
+                }
+            }
+            else
+            {
+                if (StringHelper2.V(fo, "xml") || StringHelper2.V(fo, "application/atom+xml"))
+                {
+                    contentType = "application/xml;charset=utf-8";
+                }
+                else
+                {
+                    contentType = "application/atomsvc+xml;charset=utf-8";
+                }
+            }
+            return contentType;
+        }
+
+        protected internal String BaseUri = "";
+	}
+}

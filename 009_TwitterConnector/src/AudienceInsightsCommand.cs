@@ -1,0 +1,134 @@
+using System;
+using System.Data.SqlTypes;
+using System.Security.Cryptography.X509Certificates;
+using System.Net.Mail;
+using EvdeFen.CLR.ServiceInterface.Entry;
+using EvdeFen.CLR.Entry.ServiceBase;
+using EvdeFen.CLR.Entry.XMLSource;
+using EvdeFen.CLR.XMLSource.XmlClient;
+using EvdeFen.CLR.Entry.CBinSource;
+using EvdeFen.CLR.Entry.JSONSource;
+using EvdeFen.CLR.SplitSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.Entry;
+using EvdeFen.CLR.EvdeFenSecurity;
+using EvdeFen.CLR.Memory.XmlClient;
+using EvdeFen.CLR.Utilities.XmlClient;
+using EvdeFen.CLR.Communication.XmlClient;
+using EvdeFen.CLR.Dependencies;
+using EvdeFen.Twitter.Schema;
+namespace Twitter.Connector {
+/// <summary>
+/// Reads audience insights for an account and emits one row per result entry, repeating the query
+/// inputs on every row.
+/// </summary>
+internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumable
+{
+    /// <summary>
+    /// Input name/value pairs to echo onto each emitted row. They are collected during
+    /// QueryInsights.
+    /// </summary>
+    internal IResultSink<string[]> queryPairs = new IResultSink<string[]>();
+    public void Execute(IOperationContext context)
+      {
+      Connection = context;
+      try
+        {
+        QueryInsights(Connection.Wu());
+      } catch(Exception ex) {
+      throw new ApiException(StringHelper.KL(ex));}
+
+      }
+    private void QueryInsights(ExecutionContext2 input)
+      {
+      this.ConfigureAuthentication();
+      string accountId = GetAccountId(Connection);
+      string audienceType = Connection.WQ("audiencetype");
+      string audienceValue = Connection.WQ("audiencevalue");
+      string interactionType = Connection.WQ("interactiontype");
+      string url = "https://ads-api.twitter.com/6/insights/accounts/" + accountId;
+      queryPairs.Add(new string[]{"accountid",accountId});
+      queryPairs.Add(new string[]{"audiencetype",audienceType});
+      ItemBag parameters = new ItemBag();
+      parameters.E("audience_type",audienceType);
+      // The ORGANIC audience type requires both a value and an interaction type. Other types send
+      // only audience_type.
+      if(StringHelper.PB(audienceType,"ORGANIC"))
+        {
+        if(!StringHelper.Ry(audienceValue) && !StringHelper.Ry(interactionType))
+          {
+          parameters.E("audience_value",audienceValue);
+          parameters.E("interaction_type",interactionType);
+          queryPairs.Add(new string[]{"audiencevalue",audienceValue});
+          queryPairs.Add(new string[]{"interactiontype",interactionType});
+          }
+        else
+          {
+          throw ErrorMessages.CreateException("500","AudienceValue and InteractionType fields are required for audience type of \'ORGANIC\'.", new object[0]);
+          }
+        }
+      RequestInfo request = new RequestInfo(input);
+      RequestBuilder builder = new RequestBuilder(request);
+      string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
+      JsonReader reader = new JsonReader(Connection);
+      reader.C(builder.j());
+      reader.q(this);
+      reader.V(true);
+      reader.Y(response,null,"/json/data/*",true);
+      // When nothing was parsed, the raw response is checked, so an error payload surfaces instead
+      // of an empty result.
+      if(reader.p() == 0)
+        {
+        VerifyResponse("json",response);
+        }
+      }
+    public void EmitInsightRows(IOperationContext context)
+      {
+      ExecutionContext2 row = context.WA();
+      StringHelper.gI(context.Wn(),row,true);
+      context.WZ("*");
+      string category = row.LL("repeatelementname");
+      string typeName = row.LL("results_name");
+      string percentage = row.LL("results_percentage");
+      string typeValue = row.LL("results_value");
+      // The first result has no index suffix and later ones use results_1_, results_2_, and so on.
+      // The loop stops at the first entry that is missing a name or a percentage. TypeValue is
+      // taken only from the first entry.
+      for(int index = 1; !StringHelper.Ry(typeName) && !StringHelper.Ry(percentage); index++)
+        {
+        for(int i = 0; i < queryPairs.w(); i++)
+          context.yL(queryPairs.DH(i)[0],queryPairs.DH(i)[1]);
+        context.yL("Category",category);
+        context.yL("Type",typeName);
+        context.yL("Percentage",percentage);
+        context.yL("TypeValue",typeValue);
+        context.Ws();
+        typeName = row.LL("results_" + index + "_name");
+        percentage = row.LL("results_" + index + "_percentage");
+        }
+      }
+
+    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+      {
+      }
+    public string Describe()
+      {
+      TextBuilder info = new TextBuilder();
+      info.Ft("<mirorel:info desc=\'Looks up information on a specified user id or screen name.\'>");
+      info.Ft(AuthInputs);
+      info.Ft("<input name=\'user_id\' desc=\'The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.\' />");
+      info.Ft("<input name=\'screen_name\' desc=\'The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID.\' />");
+      info.Ft("<input name=\'include_entities\' desc=\'When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.\' values=\'true,false\' default=\'false\' />");
+      info.Ft(CommonInputs);
+      info.Ft(UserSchema(""));
+      info.Ft("</mirorel:info>");
+      string result = info.ToString();
+      return result;
+      }
+
+    public AudienceInsightsCommand()
+      : base()
+      {
+      }
+    }
+}

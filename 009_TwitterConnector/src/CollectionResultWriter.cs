@@ -1,0 +1,71 @@
+using System;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+    /// REST response wrapper for the results of a service operation
+    /// </summary>
+    internal sealed class CollectionResultWriter : JsonPayloadWriter
+    {
+
+        public override void InitializeEntry(ExecutionContext pResultset)
+        {
+            base.InitializeEntry(pResultset);
+
+            this.W = false;
+
+            this.bmx = "Collection(" + bmu + "." + bmv + "Output)";
+
+            if (bmw != null)
+            {
+                bna.Clear();
+                for (int o = 0; o < bmw.bqx.G(); o++)
+                {
+                    OperationArgument MT = (OperationArgument)bmw.bqx.h(o);
+                    string param = MT.f;
+                    string paramValue = MT.K;
+                    if (StringHelper.Ry(paramValue))
+                    {
+                        paramValue = MT.f;
+                    }
+                    string paramType = MT.A;
+
+                    bna.E(param.ToLower(), new xwn.kJ(paramValue, paramType));
+                }
+            }
+        }
+
+        public override void WriteResponseBody(ExecutionContext pResultset)
+        {
+            if (!this.l && bmw != null && (bmw.bqx == null || bmw.bqx.G() == 0) && this.q <= 0)
+            {
+                Item output = pResultset.GetItem("_response");
+                if (output != null)
+                {
+                    output.eb("statuscode", "" + 204);
+                }
+            }
+            else
+            {
+                base.WriteResponseBody(pResultset);
+            }
+        }
+
+        protected internal override void SetStatusCode(ExecutionContext pResultset, bool pIsEmpty)
+        {
+            Item output = pResultset.GetItem("_response");
+            if (output != null)
+            {
+                if (pIsEmpty)
+                {
+                    output.eb("statuscode", "400");
+                }
+                else
+                {
+                    output.eb("statuscode", "200");
+                }
+            }
+        }
+
+    }
+}

@@ -1,0 +1,314 @@
+using System;
+using EvdeFen.Sql;
+
+namespace Twitter.Connector
+{
+	internal class ConnectionHelper
+	{
+		public static void ApplyConnectionSettings(IOperationContext operationContext, ExecutionContext2 executionContext)
+		{
+			IDataConnection connection = (IDataConnection)operationContext.LR("connection");
+			ColumnResolver.B(executionContext, connection);
+			bool flag = !StringHelper.Ry(connection.GetConnectionProperty("MaxRateLimitDelay"));
+			if (flag)
+			{
+				executionContext.eP("maxratelimitdelay", connection.GetConnectionProperty("MaxRateLimitDelay"));
+			}
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("RecordToFile"));
+			if (flag)
+			{
+				executionContext.eP("recordtofile", connection.GetConnectionProperty("RecordToFile"));
+			}
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
+			if (flag)
+			{
+				executionContext.eP("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
+			}
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("CallbackUrl"));
+			if (flag)
+			{
+				executionContext.eP("callbackurl", connection.GetConnectionProperty("CallbackUrl"));
+			}
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("streampagesize"));
+			if (flag)
+			{
+				executionContext.eP("streampagesize", connection.GetConnectionProperty("streampagesize"));
+			}
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("streamtimeout"));
+			if (flag)
+			{
+				executionContext.eP("streamtimeout", connection.GetConnectionProperty("streamtimeout"));
+			}
+			// These are the starting values, and the branches below may replace them. When no
+			// branch assigns them, the connection's own entries go through unchanged.
+			string accessToken = connection.GetConnectionProperty("oauthaccesstoken");
+			string accessTokenSecret = connection.GetConnectionProperty("oauthaccesstokensecret");
+			string clientId = connection.GetConnectionProperty("oauthclientid");
+			string clientSecret = connection.GetConnectionProperty("oauthclientsecret");
+			bool requiresAuthorization = false;
+			string defaultClientId = null;
+			string defaultClientSecret = null;
+			string encryptedClientId = "ENCRYPTED_CLIENT_ID_PLACEHOLDER";
+			string encryptedClientSecret = "ENCRYPTED_CLIENT_SECRET_PLACEHOLDER";
+			byte[] key = new byte[]
+			{
+				0,
+				0,
+				0,
+				0,
+				0,
+				0,
+				0
+			};
+			// Any decryption failure surfaces as a ConnectorException, so callers see a single
+			// exception type.
+			try
+			{
+				defaultClientId = StringHelper.KM(AesHelper.Decrypt(StringHelper.KM(key), encryptedClientId));
+				defaultClientSecret = StringHelper.KM(AesHelper.Decrypt(StringHelper.KM(key), encryptedClientSecret));
+			}
+			catch (Exception ex)
+			{
+				throw new ConnectorException("", StringHelper.KL(ex));
+			}
+			// Explicit tokens on the connection take priority over persisted ones. Without a
+			// client id and secret of its own, they are paired with the built-in client, and
+			// IsEvdeFenOAuth is set.
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthaccesstoken")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthaccesstokensecret"));
+			if (flag)
+			{
+				flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+				if (flag)
+				{
+					accessToken = connection.GetConnectionProperty("oauthaccesstoken");
+					accessTokenSecret = connection.GetConnectionProperty("oauthaccesstokensecret");
+					clientId = connection.GetConnectionProperty("oauthclientid");
+					clientSecret = connection.GetConnectionProperty("oauthclientsecret");
+				}
+				else
+				{
+					clientId = defaultClientId;
+					clientSecret = defaultClientSecret;
+					executionContext.eP("IsEvdeFenOAuth", "true");
+				}
+			}
+			else
+			{
+				// Persisted tokens are considered only when a persisted client id exists, because
+				// that id decides whether the tokens belong to the current client.
+				flag = !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthaccesstoken")) && !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthaccesstokensecret")) && !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthclientid"));
+				if (flag)
+				{
+					flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+					if (flag)
+					{
+						clientId = connection.GetConnectionProperty("oauthclientid");
+						clientSecret = connection.GetConnectionProperty("oauthclientsecret");
+						// Persisted tokens are reused only if they were issued to this same client
+						// id. A changed client id starts authorization, but only when user and
+						// password are both set.
+						flag = clientId.Equals(connection.GetConnectionProperty("_persist_oauthclientid"));
+						if (flag)
+						{
+							accessToken = connection.GetConnectionProperty("_persist_oauthaccesstoken");
+							accessTokenSecret = connection.GetConnectionProperty("_persist_oauthaccesstokensecret");
+						}
+						else
+						{
+							flag = !StringHelper.Ry(connection.GetConnectionProperty("user")) && !StringHelper.Ry(connection.GetConnectionProperty("password"));
+							if (flag)
+							{
+								requiresAuthorization = true;
+							}
+						}
+					}
+					else
+					{
+						// With no client credentials given, persisted tokens are reused only if
+						// they were issued to the built-in client.
+						flag = defaultClientId.Equals(connection.GetConnectionProperty("_persist_oauthclientid"));
+						if (flag)
+						{
+							accessToken = connection.GetConnectionProperty("_persist_oauthaccesstoken");
+							accessTokenSecret = connection.GetConnectionProperty("_persist_oauthaccesstokensecret");
+							clientId = defaultClientId;
+							clientSecret = defaultClientSecret;
+							executionContext.eP("IsEvdeFenOAuth", "true");
+						}
+						else
+						{
+							// The persisted tokens belong to some other client, so they are not
+							// used here.
+							clientId = defaultClientId;
+							clientSecret = defaultClientSecret;
+						}
+					}
+				}
+				else
+				{
+					flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+					if (flag)
+					{
+						clientId = connection.GetConnectionProperty("oauthclientid");
+						clientSecret = connection.GetConnectionProperty("oauthclientsecret");
+						flag = !StringHelper.Ry(connection.GetConnectionProperty("user")) && !StringHelper.Ry(connection.GetConnectionProperty("password"));
+						if (flag)
+						{
+							requiresAuthorization = true;
+						}
+					}
+					else
+					{
+						clientId = defaultClientId;
+						clientSecret = defaultClientSecret;
+					}
+				}
+			}
+			// The built-in client, or an authorization started below, forces app-only
+			// authentication off. Only a user-supplied client with its own tokens lets the
+			// useapponlyauthentication setting through.
+			flag = defaultClientId.Equals(clientId) || requiresAuthorization;
+			if (!flag)
+			{
+				executionContext.eP("use_app_only_authentication", StringHelper.PL(connection.GetConnectionProperty("useapponlyauthentication"), false).ToString());
+			}
+			else
+			{
+				executionContext.eP("use_app_only_authentication", "false");
+			}
+			// Authorization runs before the persistence steps below, so the tokens it returns are
+			// the ones stored.
+			flag = requiresAuthorization;
+			if (flag)
+			{
+				executionContext.eP("oauth_client_id", clientId);
+				executionContext.eP("oauth_client_secret", clientSecret);
+				TwitterOAuthHandler oauthHandler = new TwitterOAuthHandler();
+				oauthHandler.PersistTokens(operationContext, executionContext, "Web");
+				// The authmode entry is cleared once authorization has finished.
+				executionContext.eP("authmode", "");
+				accessToken = oauthHandler.AccessToken;
+				accessTokenSecret = oauthHandler.SecretKey;
+			}
+			// A failure to store a property is ignored, and the request still proceeds with the
+			// values already in hand.
+			flag = !StringHelper.Ry(accessToken);
+			if (flag)
+			{
+				try
+				{
+					connection.SetConnectionProperty("_persist_oauthaccesstoken", accessToken);
+				}
+				catch (Exception)
+				{
+				}
+			}
+			flag = !StringHelper.Ry(accessTokenSecret);
+			if (flag)
+			{
+				try
+				{
+					connection.SetConnectionProperty("_persist_oauthaccesstokensecret", accessTokenSecret);
+				}
+				catch (Exception)
+				{
+				}
+			}
+			flag = !StringHelper.Ry(clientId);
+			if (flag)
+			{
+				try
+				{
+					// The stored client id is what later calls compare persisted tokens against.
+					connection.SetConnectionProperty("_persist_oauthclientid", clientId);
+				}
+				catch (Exception)
+				{
+				}
+			}
+			executionContext.eP("oauth_client_id", clientId);
+			executionContext.eP("oauth_client_secret", clientSecret);
+			executionContext.eP("token", accessToken);
+			executionContext.eP("secret_key", accessTokenSecret);
+			flag = !StringHelper.Ry(connection.GetConnectionProperty("searchterms"));
+			if (flag)
+			{
+				executionContext.eP("searchterms", connection.GetConnectionProperty("searchterms"));
+			}
+			// The key changes case here: accountid is read and AccountId is written.
+			flag = !StringHelper.Ry(executionContext.LL("accountid")) || StringHelper.Ry(connection.GetConnectionProperty("accountid"));
+			if (!flag)
+			{
+				executionContext.eP("AccountId", connection.GetConnectionProperty("accountid"));
+			}
+		}
+
+		public static void CopyDefaultSettings(ExecutionContext2 executionContext, IOperationContext operationContext)
+		{
+			int index = 0;
+			// Every filter parameter named in FilterParameterNames is copied under the same name.
+			while (index < TwitterQueryBase.FilterParameterNames.Length)
+			{
+				string name = TwitterQueryBase.FilterParameterNames[index];
+				bool flag = !StringHelper.Ry(operationContext.WQ(name));
+				if (flag)
+				{
+					executionContext.eP(name, operationContext.WQ(name));
+				}
+				index++;
+			}
+		}
+
+		public static string GetSearchTerms(ConnectionInfo connectionInfo)
+		{
+			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("searchterms"));
+			string result;
+			if (flag)
+			{
+				result = connectionInfo.GetConnectionProperty("searchterms");
+			}
+			else
+			{
+				// An empty string is returned rather than null.
+				result = "";
+			}
+			return result;
+		}
+
+		public static string GetAccessToken(ConnectionInfo connectionInfo)
+		{
+			string text = "";
+			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("oauthaccesstoken"));
+			if (flag)
+			{
+				text = connectionInfo.GetConnectionProperty("oauthaccesstoken");
+			}
+			// An explicit access token wins. The persisted one is used only as a fallback, and the
+			// result is empty when neither exists.
+			flag = !StringHelper.Ry(text) || StringHelper.Ry(connectionInfo.GetConnectionProperty("_persist_oauthaccesstoken"));
+			if (!flag)
+			{
+				text = connectionInfo.GetConnectionProperty("_persist_oauthaccesstoken");
+			}
+			return text;
+		}
+
+		public static string GetAccessTokenSecret(ConnectionInfo connectionInfo)
+		{
+			string text = "";
+			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("oauthaccesstokensecret"));
+			if (flag)
+			{
+				text = connectionInfo.GetConnectionProperty("oauthaccesstokensecret");
+			}
+			// Same precedence as GetAccessToken: the explicit secret first, then the persisted
+			// one, else empty.
+			flag = !StringHelper.Ry(text) || StringHelper.Ry(connectionInfo.GetConnectionProperty("_persist_oauthaccesstokensecret"));
+			if (!flag)
+			{
+				text = connectionInfo.GetConnectionProperty("_persist_oauthaccesstokensecret");
+			}
+			return text;
+		}
+	}
+}

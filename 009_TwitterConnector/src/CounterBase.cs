@@ -1,0 +1,17 @@
+using System.Resources;
+using System.Security.Cryptography;
+
+namespace Twitter.Connector
+{
+  internal abstract class CounterBase : ConnectorException
+  {
+    /// <summary>
+    /// Returns the inherited field v unchanged.
+    /// </summary>
+    public int GetCount()
+    {
+			int v = this.v;
+			return v;
+    }
+  }
+}

@@ -1,0 +1,62 @@
+using EvdeFen.Sql;
+using System.Data;
+using EvdeFen.Sql.Util;
+
+namespace Twitter.Connector
+{
+    internal sealed class DeleteRowsOperation : WriteOperationBase
+    {
+        public DeleteRowsOperation(ProviderContext connection, EvdeFen.Sql.ILogger logger) : base(connection, logger) { }
+
+        /// <summary>
+        /// Deletes target rows that match each source row on every given column.
+        /// </summary>
+        public override OperationResult Execute(IResultSet resultSet, SqlTable table, ColumnInfo[] columns, OperationRequest request)
+        {
+            OperationResult obj = null;
+            System.Data.Common.DbCommand dbCommand = null;
+            try {
+                // Holds the connection's lock from building the command to the last row so no
+                // other operation interleaves with the deletes.
+                lock (j.U()) {
+                    dbCommand = by(table, resultSet.GetMetadata(), out DataTable dataTable);
+                    // Works on a copy of the request, so clamping a negative value to 0 does not
+                    // change the caller's request.
+                    OperationRequest options = request.f();
+                    if (options.N < 0)
+                        options.N = 0;
+                    try {
+                        j.te(table);
+                        obj = J(dbCommand, dataTable, resultSet, columns, options);
+                    } finally {
+                        j.ty(table);
+                    }
+                }
+            } finally {
+                if (dbCommand != null)
+                    dbCommand.Dispose();
+            }
+            if (obj == null)
+                obj = new OperationResult();
+            return obj;
+        }
+
+        protected internal override string BuildStatement(SqlTable sqlTable, ColumnInfo[] columns)
+        {
+            SqlConditionNode sqlConditionNode = null;
+            for(int i = 0; i < columns.Length; i++) {
+                SqlGeneralColumn right = new SqlGeneralColumn(columns[i].GetColumnAlias());
+                SqlValueExpression right2 = new SqlValueExpression("@p" + (i + 1));
+                if (sqlConditionNode == null) {
+                    sqlConditionNode = new SqlCriteria(right, ComparisonType.EQUAL, right2);
+                } else {
+                    sqlConditionNode = new SqlCondition(sqlConditionNode, SqlLogicalOperator.And, new SqlCriteria(right, ComparisonType.EQUAL, right2));
+                }
+            }
+            SqlDeleteStatement sqlDeleteStatement = new SqlDeleteStatement(null);
+            sqlDeleteStatement.SetTable(sqlTable);
+            sqlDeleteStatement.SetCriteria(sqlConditionNode);
+            return j.tD(sqlDeleteStatement);
+        }
+    }
+}

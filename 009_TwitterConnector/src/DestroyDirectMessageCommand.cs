@@ -1,0 +1,70 @@
+using System;
+using System.Data.SqlTypes;
+using System.Security.Cryptography.X509Certificates;
+using System.Net.Mail;
+using EvdeFen.CLR.ServiceInterface.Entry;
+using EvdeFen.CLR.Entry.ServiceBase;
+using EvdeFen.CLR.Entry.XMLSource;
+using EvdeFen.CLR.XMLSource.XmlClient;
+using EvdeFen.CLR.Entry.CBinSource;
+using EvdeFen.CLR.Entry.JSONSource;
+using EvdeFen.CLR.SplitSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.Entry;
+using EvdeFen.CLR.EvdeFenSecurity;
+using EvdeFen.CLR.Memory.XmlClient;
+using EvdeFen.CLR.Utilities.XmlClient;
+using EvdeFen.CLR.Communication.XmlClient;
+using EvdeFen.CLR.Dependencies;
+using EvdeFen.Twitter.Schema;
+namespace Twitter.Connector {
+internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
+{
+    public void Execute(IOperationContext context)
+      {
+      Connection = context;
+      try
+        {
+        this.DestroyMessage(Connection.Wu());
+      } catch(Exception ex) {
+      throw new ApiException(StringHelper.KL(ex));}
+
+      }
+    /// <summary>
+    /// Deletes one direct message event by id. On success one affected row is reported, and API
+    /// errors come out of ExecuteRequest.
+    /// </summary>
+    private void DestroyMessage(ExecutionContext2 input)
+      {
+      this.RequireAttribute("id");
+      this.ConfigureAuthentication();
+      // The id is trimmed before StringHelper.RT is applied.
+      string id = StringHelper.RT(Connection.WQ("id").Trim());
+      string url = "https://api.twitter.com/1.1/direct_messages/events/destroy.json";
+      ItemBag parameters = new ItemBag();
+      parameters.E("id",id);
+      RequestInfo request = new RequestInfo(input);
+      RequestBuilder builder = new RequestBuilder(request);
+      ExecuteRequest(builder,request,input,"DELETE",url,parameters,null);
+      Connection.yL("@affectedrows","1");
+      Connection.Ws();
+      }
+    public string Describe()
+      {
+      TextBuilder info = new TextBuilder();
+      info.Ft("<mirorel:info desc='Destroys the direct message matching the specified id.'>");
+      info.Ft(AuthInputs);
+      info.Ft("<input name='id' desc='The id of the direct message to destroy.' required='true' />");
+      info.Ft(CommonInputs);
+      info.Ft(DirectMessageSchema(""));
+      info.Ft("</mirorel:info>");
+      string result = info.ToString();
+      return result;
+      }
+
+    public DestroyDirectMessageCommand()
+      : base()
+      {
+      }
+    }
+}

@@ -1,0 +1,1153 @@
+using System;
+using System.Reflection;
+using System.Collections.Generic;
+namespace Twitter.Connector
+{
+	internal sealed class ExecutionContext
+	{
+		private ValueStack callbacks;
+		private ValueStack inputs;
+		internal ItemBag Items;
+		internal Compiler Compiler;
+		private ValueStack metas;
+		private ValueStack outputs;
+		internal ServiceRegistry Services;
+		internal ValueStack Prefixes;
+		private Engine engine = null;
+		internal ItemBag Globals = new ItemBag();
+		internal ProcessListener Listener = null;
+		internal string Newline = "\n";
+		public RequestOptions Options = new RequestOptions();
+		internal ItemBag Bindings = new ItemBag();
+		internal int Phase = 0;
+		internal bool Flag = false;
+		internal bool OtherFlag = false;
+		public BinaryBlob Response = null;
+		public Provider Provider = null;
+		internal string Prefix = "";
+		internal BinaryBlob Handler = null;
+		internal xmz Pipeline = null;
+		internal ItemBag Locals = new ItemBag();
+		private ItemBag objects = new ItemBag();
+		private DataSource dataSource = null;
+		private int mode = 8;
+		public ExecutionContext(Engine engine, IStepHandler callback, BinaryBlob response, BinaryBlob handler, DataSource dataSource, int mode)
+		{
+			this.engine = engine;
+			this.dataSource = dataSource;
+			this.mode = mode;
+			Provider = engine.C();
+			Compiler = engine.E();
+			Pipeline = engine.r();
+			Services = new ServiceRegistry();
+			SetHandlerBlob(handler);
+			Response = response;
+			Items = new ItemBag();
+			inputs = new ValueStack();
+			outputs = new ValueStack();
+			metas = new ValueStack();
+			this.callbacks = new ValueStack();
+			Prefixes = new ValueStack();
+			Prefixes.l(null);
+			Item input = EnsureItem("_input");
+			this.GetItems().E("_input", input);
+			Item meta = EnsureItem("_meta");
+			Item output = EnsureItem("_output");
+			output.Ly(input);
+			this.GetItems().E("_output", output);
+			PushInput(output);
+			PushOutput(output);
+			PushMeta(meta);
+			this.callbacks.l(callback);
+			Item self = new CallbackItem(this);
+			this.GetItems().E("_", self);
+			bool skip = this.IsScope(8);
+			if (!skip)
+			{
+				QueryResult request = SessionFactory.M();
+				skip = !(request == null);
+				if (!skip)
+				{
+					Prefixes.l(engine.G());
+				}
+				else
+				{
+					Newline = "<br/>";
+					HttpHeaders headers = new HttpHeaders(this);
+					this.GetItems().E("_httpheaders", headers);
+					RequestItem requestItem = new RequestItem();
+					this.GetItems().E("_request", requestItem);
+					ResponseItem responseItem = new ResponseItem(this);
+					this.GetItems().E("_response", responseItem);
+					CookiesItem cookies = new CookiesItem(this);
+					this.GetItems().E("_cookies", cookies);
+					skip = request.M() == null;
+					if (!skip)
+					{
+						SessionItem session = new SessionItem();
+						this.GetItems().E("_session", session);
+					}
+					Prefixes.l(request.R("~"));
+				}
+			}
+			ServerItem server = new ServerItem(this);
+			this.GetItems().E(ServerItem.c, server);
+			AboutItem about = new AboutItem(this);
+			this.GetItems().E("_about", about);
+			ContextItem contextItem = new ContextItem(this);
+			this.GetItems().E("_context", contextItem);
+			MirorelItem mirorel = new MirorelItem(this);
+			this.GetItems().E(MirorelItem.N, mirorel);
+			SettingsItem settingsItem = new SettingsItem(this);
+			this.GetItems().E("_mirorel", settingsItem);
+			skip = !this.IsScope(7);
+			if (!skip)
+			{
+				SettingsService settings = new SettingsService(this);
+				this.GetItems().E("_settings", settings);
+			}
+			InitPipeline();
+		}
+		public void AddBinding(Binding binding)
+		{
+			Bindings.E(Helpers.i(binding.I), binding);
+		}
+		public void RemoveBinding(Binding binding)
+		{
+			bool missing = Bindings.q(Helpers.i(binding.I)) == null;
+			if (!missing)
+			{
+				Bindings.Remove(Helpers.i(binding.I));
+			}
+		}
+		public bool IsScope(int scope)
+		{
+			bool result = mode == scope;
+			return result;
+		}
+		public void Register(string name, Item input, IStepHandler callback, Item output, Item meta)
+		{
+			ItemAction action = Helpers.o(this, (string)Prefixes.q(), name);
+			this.Run(action, input, callback, output, meta, name);
+		}
+		public void RegisterService(ICommand command, Item input, IStepHandler callback, Item output, Item meta)
+		{
+			ItemAction action = new ServiceAction(command);
+			this.Run(action, input, callback, output, meta, Helpers.S(command));
+		}
+		private void Run(ItemAction action, Item input, IStepHandler callback, Item output, Item meta, string name)
+		{
+			bool skip;
+			try
+			{
+				skip = input == null;
+				if (!skip)
+				{
+					PushInput(input);
+				}
+				skip = output == null;
+				if (!skip)
+				{
+					PushOutput(output);
+				}
+				skip = meta == null;
+				if (!skip)
+				{
+					PushMeta(meta);
+				}
+				skip = callback == null;
+				if (!skip)
+				{
+					PushCallback(callback);
+				}
+				skip = !(this.Options.o == null);
+				if (!skip)
+				{
+					this.Options.o = name;
+				}
+				action.yj(this, true);
+			}
+			finally
+			{
+				skip = input == null;
+				if (!skip)
+				{
+					PopInput();
+				}
+				skip = output == null;
+				if (!skip)
+				{
+					PopOutput();
+				}
+				skip = meta == null;
+				if (!skip)
+				{
+					PopMeta();
+				}
+				skip = callback == null;
+				if (!skip)
+				{
+					PopCallback();
+				}
+			}
+		}
+		public void Call(string name, Item input, IRowReceiver receiver, Item output, Item meta)
+		{
+			Pipeline.m(name, input, receiver, output, meta, this.dataSource);
+		}
+		public Item NewItem()
+		{
+			Item item = new Item();
+			return item;
+		}
+		public ItemList Process(QueryHandler handler, Item input, Item parameters, Item output)
+		{
+			ItemList results = new ItemList();
+			handler.W = QueryHandler.P;
+			ItemList rows;
+			try
+			{
+				bool skip = input == null;
+				if (!skip)
+				{
+					handler.H = true;
+					PushInput(input);
+				}
+				else
+				{
+					handler.H = false;
+				}
+				skip = !(parameters == null);
+				if (!skip)
+				{
+					handler.f(this);
+				}
+				else
+				{
+					handler.N(this, parameters);
+				}
+				rows = handler.w();
+				skip = rows == null || rows.G() <= 1;
+				if (!skip)
+				{
+					skip = parameters != null || output == null;
+					if (!skip)
+					{
+						output.ys((Item)rows.h(0), true);
+					}
+					int index = 1;
+					while (index < rows.G())
+					{
+						results.Add(rows.V(index));
+						index++;
+					}
+				}
+			}
+			finally
+			{
+				bool skip = input == null;
+				if (!skip)
+				{
+					PopInput();
+				}
+			}
+			ItemList result = results;
+			return result;
+		}
+		private void InitPipeline()
+		{
+			Pipeline returns = new ReturnPipeline(Compiler, this.dataSource);
+			Pipeline script = new ScriptPipeline(returns, Compiler);
+			this.Options.B = script;
+		}
+		public string ReadValue(string name)
+		{
+			string text = null;
+			object value;
+			string result;
+			bool skip = this.dataSource == null;
+			if (!skip)
+			{
+				value = this.dataSource.yv(name);
+				skip = !(value is byte[]);
+				if (!skip)
+				{
+					text = StringHelper.KM((byte[])value);
+				}
+				else
+				{
+					skip = !(value is BinaryBlob);
+					if (!skip)
+					{
+						text = StringHelper.KM(StringHelper.V((BinaryBlob)value));
+					}
+					else
+					{
+						skip = !(value is System.IO.Stream);
+						if (!skip)
+						{
+							text = StringHelper.KM(StringHelper.V(new BinaryBlob((System.IO.Stream)value)));
+						}
+						else
+						{
+							skip = value == null;
+							if (!skip)
+							{
+								text = value.ToString();
+							}
+						}
+					}
+				}
+			}
+			result = text;
+			return result;
+		}
+		public void RemoveItem(string name)
+		{
+			try
+			{
+				string key = Helpers.hS(name);
+				bool skip = !(key[0] == '_');
+				if (!skip)
+				{
+					return;
+				}
+				Item item = (Item)this.GetItems().q(key);
+				skip = item == null;
+				if (!skip)
+				{
+					this.GetItems().Remove(key);
+					item.r = "";
+				}
+			}
+			catch (ConnectorException)
+			{
+			}
+		}
+		public void Enter(Directive directive)
+		{
+			bool skip = Listener == null;
+			if (!skip)
+			{
+				Listener.Y(this, directive);
+			}
+		}
+		public void Leave(Directive directive)
+		{
+			bool skip = Listener == null;
+			if (!skip)
+			{
+				Listener.o(this, directive);
+			}
+		}
+		public void Fail(Directive directive, ConnectorException error)
+		{
+			bool skip = Listener == null;
+			if (!skip)
+			{
+				Listener.v(this, directive, error);
+			}
+		}
+		public Item PeekOutput()
+		{
+			Item item = (Item)metas.M(0);
+			return item;
+		}
+		public ItemBag GetItems()
+		{
+			ItemBag items = Items;
+			return items;
+		}
+		public CompiledObject GetService(string name)
+		{
+			CompiledObject service = Services.N(name, this);
+			return service;
+		}
+		public TemplateObject GetTemplate(string name)
+		{
+			TemplateObject template = Services.r(name, this);
+			return template;
+		}
+		public object CallFunction(string source, string function, string[] args)
+		{
+			object value = null;
+			MethodInfo method;
+			ParameterInfo[] parameters;
+			object[] arguments;
+			int offset;
+			string message;
+			object result;
+			try
+			{
+				method = Services.i(source, function, args, this);
+				parameters = method.GetParameters();
+				arguments = new object[parameters.Length];
+				offset = 0;
+				bool skip = parameters.Length < 1 || !(parameters[0].ParameterType == typeof(IOperationContext));
+				if (!skip)
+				{
+					arguments[0] = new ContextWrapper(this);
+					offset = 1;
+				}
+				ArrayUtil.J(args, 0, arguments, offset, args.Length);
+				value = method.Invoke(null, arguments);
+			}
+			catch (Exception ex)
+			{
+				message = "Execute '" + source + "." + function + "' function failed: " + ErrorFormatter.r(ex);
+				bool skip = ex.InnerException == null;
+				if (!skip)
+				{
+					message = message + " " + ErrorFormatter.r(ex.InnerException);
+				}
+				throw new ConnectorException("mirorel:invoke_function", message);
+			}
+			result = value;
+			return result;
+		}
+		public Item GetItem(string name)
+		{
+			Item item = FindItem(name);
+			return item;
+		}
+		public Item CreateItem(string name)
+		{
+			string key = Helpers.hS(name);
+			Item item = (Item)this.GetItems().q(key);
+			Item result;
+			bool missing = item == null;
+			if (missing)
+			{
+				bool reserved = RequestOptions.T(0);
+				if (reserved)
+				{
+					reserved = key[0] == '_';
+					if (reserved)
+					{
+						throw new ConnectorException("mirorel:create_item", "Item names starting with the character '_' are reserved for internal items.Such items cannot be created.  Item name \"" + key + "\".");
+					}
+				}
+				item = new Item();
+				this.GetItems().E(key, item);
+				item.r = key;
+			}
+			result = item;
+			return result;
+		}
+		public Item EnsureItem(string name)
+		{
+			Item item = (Item)this.GetItems().q(name);
+			Item result;
+			bool missing = item == null;
+			if (missing)
+			{
+				item = new Item();
+				this.GetItems().E(name, item);
+				item.r = name;
+			}
+			result = item;
+			return result;
+		}
+		public ProviderHandler ResolveHandler(string name)
+		{
+			ProviderHandler handler = Services.q(name, this);
+			return handler;
+		}
+		public Item FindItem(string name)
+		{
+			try
+			{
+				string key = Helpers.hS(name);
+				return (Item)this.GetItems().q(key);
+			}
+			catch (ConnectorException)
+			{
+				return null;
+			}
+		}
+		public Item LookupItem(string name)
+		{
+			Item item = (Item)this.GetItems().q(name);
+			return item;
+		}
+		public Pipeline GetPipeline()
+		{
+			Pipeline pipeline = this.Options.B;
+			return pipeline;
+		}
+		public ICommand GetSource(string name)
+		{
+			ICommand command = Services.l(name, this);
+			return command;
+		}
+		public DefinitionObject GetDefinition(string name)
+		{
+			DefinitionObject definition = Services.J(name, this);
+			return definition;
+		}
+		public BinaryBlob GetHandlerBlob()
+		{
+			BinaryBlob blob = GetHandlerValue();
+			return blob;
+		}
+		public string NextName(string prefix)
+		{
+			string candidate;
+			int counter;
+			string result;
+			bool taken = prefix != null && !prefix.Equals("");
+			if (!taken)
+			{
+				prefix = "_default";
+			}
+			ExecutionContext locked;
+			System.Threading.Monitor.Enter(locked = this);
+			try
+			{
+				counter = 1;
+				do
+				{
+					candidate = prefix + counter++;
+					taken = LookupItem(candidate) != null;
+				}
+				while (taken);
+				result = candidate;
+			}
+			finally
+			{
+				System.Threading.Monitor.Exit(locked);
+			}
+			return result;
+		}
+		public ExecutionContext CloneWith(IStepHandler callback, BinaryBlob response, BinaryBlob handler, Item meta)
+		{
+			ExecutionContext clone;
+			Cursor keys;
+			object key;
+			ExecutionContext result;
+			bool skip = callback == null;
+			if (skip)
+			{
+				throw new ConnectorException("newCleanContext", "Callback can't be null.");
+			}
+			clone = new ExecutionContext(engine, callback, response, handler, this.dataSource, mode);
+			skip = meta == null;
+			if (!skip)
+			{
+				clone.GetMeta().ys(meta, true);
+			}
+			keys = objects.C();
+			while (keys.LH())
+			{
+				key = keys.Lg();
+				clone.objects.E(key, objects.q(key));
+			}
+			clone.Listener = Listener;
+			result = clone;
+			return result;
+		}
+		public ExecutionContext CloneForHandler(IStepHandler callback, BinaryBlob response, BinaryBlob handler)
+		{
+			ExecutionContext clone;
+			Item meta;
+			Cursor keys;
+			object key;
+			ExecutionContext result;
+			bool skip = callback == null;
+			if (skip)
+			{
+				throw new ConnectorException("newCleanContext", "Callback can't be null.");
+			}
+			clone = new ExecutionContext(engine, callback, response, handler, this.dataSource, mode);
+			meta = GetMeta();
+			clone.Items.E("_meta", meta);
+			clone.PopMeta();
+			clone.PushMeta(meta);
+			clone.Bindings = Bindings;
+			keys = objects.C();
+			while (keys.LH())
+			{
+				key = keys.Lg();
+				clone.objects.E(key, objects.q(key));
+			}
+			clone.Listener = Listener;
+			result = clone;
+			return result;
+		}
+		public object CreateService(string name)
+		{
+			object service;
+			bool skip = name == null;
+			if (!skip)
+			{
+				skip = !name.Equals("file.service");
+				if (!skip)
+				{
+					service = new FileService(this);
+				}
+				else
+				{
+					skip = !name.Equals("language.service");
+					if (!skip)
+					{
+						service = new LanguageService(this);
+					}
+					else
+					{
+						skip = !name.Equals("log.service");
+						if (!skip)
+						{
+							service = new LogService(this);
+						}
+						else
+						{
+							service = null;
+						}
+					}
+				}
+			}
+			else
+			{
+				service = null;
+			}
+			return service;
+		}
+		public IStepHandler GetCallback()
+		{
+			IStepHandler handler = (IStepHandler)this.callbacks.q();
+			return handler;
+		}
+		public Item GetInput()
+		{
+			Item item = (Item)inputs.q();
+			return item;
+		}
+		public Item GetMeta()
+		{
+			Item item = (Item)metas.q();
+			return item;
+		}
+		public Item GetOutputItem()
+		{
+			Item item = (Item)outputs.q();
+			return item;
+		}
+		public IStepHandler PopCallback()
+		{
+			IStepHandler handler;
+			try
+			{
+				handler = (IStepHandler)this.callbacks.B();
+			}
+			catch (Exception)
+			{
+				handler = null;
+			}
+			return handler;
+		}
+		public Item PopInput()
+		{
+			Item item;
+			try
+			{
+				item = (Item)inputs.B();
+			}
+			catch (Exception)
+			{
+				item = null;
+			}
+			return item;
+		}
+		public Item PopMeta()
+		{
+			Item item;
+			try
+			{
+				item = (Item)metas.B();
+			}
+			catch (Exception)
+			{
+				item = null;
+			}
+			return item;
+		}
+		public Item PopOutput()
+		{
+			Item item;
+			try
+			{
+				item = (Item)outputs.B();
+			}
+			catch (Exception)
+			{
+				item = null;
+			}
+			return item;
+		}
+		public void ApplyFormat()
+		{
+			Item input = EnsureItem("_input");
+			Item meta = GetMeta();
+			ItemList names = input.M("*");
+			bool formatGiven = false;
+			int index = 0;
+			while (index < names.G())
+			{
+				string name = (string)names.V(index);
+				string value = (string)input.yQ(name, true).V(0);
+				bool skip = !name.StartsWith("@");
+				if (!skip)
+				{
+					skip = !name.Equals("@format");
+					if (!skip)
+					{
+						formatGiven = true;
+						name = "@" + value;
+					}
+					skip = !name.Equals("@html");
+					if (!skip)
+					{
+						this.Options.p = "html";
+					}
+					else
+					{
+						skip = !name.Equals("@html-x");
+						if (!skip)
+						{
+							this.Options.p = "html";
+							Helpers.N("ex_non_rss", this.Options);
+						}
+						else
+						{
+							skip = !name.Equals("@info");
+							if (!skip)
+							{
+								this.Options.U = "info";
+							}
+							else
+							{
+								skip = !name.Equals("@info-j");
+								if (!skip)
+								{
+									this.Options.p = "info-j";
+									this.Options.U = "info";
+								}
+								else
+								{
+									skip = !name.Equals("@x-http-method");
+									if (!skip)
+									{
+										string method = meta.yO("", false);
+										skip = method != null && !StringHelper2.V(method, "post") && !StringHelper2.V(method, "get");
+										if (!skip)
+										{
+											meta.eI("data:httpmethod", value.ToLower());
+										}
+									}
+									else
+									{
+										skip = !name.Equals("@odata");
+										if (!skip)
+										{
+											this.Options.p = "odata";
+										}
+										else
+										{
+											skip = !name.Equals("@odataj");
+											if (!skip)
+											{
+												this.Options.p = "odata_json";
+											}
+											else
+											{
+												skip = !name.Equals("@infoxml");
+												if (!skip)
+												{
+													this.Options.p = "infoxml";
+													this.Options.U = "info";
+												}
+												else
+												{
+													skip = !name.Equals("@json");
+													if (!skip)
+													{
+														this.Options.p = "json";
+													}
+													else
+													{
+														skip = !name.Equals("@json-x");
+														if (!skip)
+														{
+															this.Options.p = "json";
+															Helpers.N("ex_non_rss", this.Options);
+														}
+														else
+														{
+															skip = !name.Equals("@jsonp") && !name.Equals("@callback");
+															if (!skip)
+															{
+																this.Options.p = "jsonp";
+																ItemList values;
+																skip = !Helpers.X(value);
+																if (!skip)
+																{
+																	values = input.yQ("callback", true);
+																	skip = values == null;
+																	if (!skip)
+																	{
+																		value = (string)values.V(0);
+																	}
+																}
+																skip = !Helpers.X(value);
+																if (!skip)
+																{
+																	values = input.yQ("jsonp", true);
+																	skip = values == null;
+																	if (!skip)
+																	{
+																		value = (string)values.V(0);
+																	}
+																}
+																skip = !Helpers.X(value);
+																if (!skip)
+																{
+																	value = "jsonpResponse";
+																}
+																this.Options.L = value;
+															}
+															else
+															{
+																skip = !name.Equals("@rss");
+																if (!skip)
+																{
+																	this.Options.p = "rss";
+																}
+																else
+																{
+																	skip = !name.Equals("@csv");
+																	if (!skip)
+																	{
+																		this.Options.p = "csv";
+																	}
+																	else
+																	{
+																		skip = !name.Equals("@console");
+																		if (!skip)
+																		{
+																			this.Options.p = "console";
+																		}
+																		else
+																		{
+																			skip = !name.Equals("@csv-x");
+																			if (!skip)
+																			{
+																				this.Options.p = "csv";
+																				Helpers.N("ex_non_rss", this.Options);
+																			}
+																			else
+																			{
+																				skip = !name.Equals("@tsv");
+																				if (!skip)
+																				{
+																					this.Options.p = "tsv";
+																				}
+																				else
+																				{
+																					skip = !name.Equals("@tsv-x");
+																					if (!skip)
+																					{
+																						this.Options.p = "tsv";
+																						Helpers.N("ex_non_rss", this.Options);
+																					}
+																					else
+																					{
+																						skip = !name.Equals("@ctable");
+																						if (!skip)
+																						{
+																							this.Options.blu = true;
+																						}
+																						else
+																						{
+																							skip = !name.Equals("@infocon");
+																							if (!skip)
+																							{
+																								this.Options.U = "info";
+																								this.Options.p = "infocon";
+																							}
+																							else
+																							{
+																								skip = !name.Equals("@igoogle");
+																								if (!skip)
+																								{
+																									skip = !value.Equals("info");
+																									if (!skip)
+																									{
+																										this.Options.U = "info";
+																										this.Options.p = "googlegadgetinfo";
+																									}
+																									else
+																									{
+																										this.Options.b = true;
+																									}
+																								}
+																								else
+																								{
+																									skip = !name.Equals("@xls");
+																									if (!skip)
+																									{
+																										this.Options.p = "iqy";
+																										this.Options.U = "info";
+																									}
+																									else
+																									{
+																										skip = !name.Equals("@xls-x");
+																										if (!skip)
+																										{
+																											this.Options.p = "iqy";
+																											this.Options.U = "info";
+																											Helpers.N("ex_non_rss", this.Options);
+																										}
+																										else
+																										{
+																											skip = !name.Equals("@atom");
+																											if (!skip)
+																											{
+																												this.Options.p = "atom";
+																											}
+																											else
+																											{
+																												skip = !name.Equals("@csize");
+																												if (!skip)
+																												{
+																													this.Options.t = value;
+																												}
+																												else
+																												{
+																													skip = !name.Equals("@soap");
+																													if (!skip)
+																													{
+																														this.Options.p = "soap";
+																													}
+																													else
+																													{
+																														skip = !name.Equals("@fmtoptions");
+																														if (!skip)
+																														{
+																															Helpers.N(value, this.Options);
+																														}
+																														else
+																														{
+																															skip = !name.Equals("@wsdl");
+																															if (!skip)
+																															{
+																																this.Options.U = "info";
+																																this.Options.p = "wsdl";
+																															}
+																															else
+																															{
+																																skip = !name.StartsWith("@odata");
+																																if (!skip)
+																																{
+																																	this.Options.p = "odata";
+																																}
+																																else
+																																{
+																																	skip = !name.StartsWith("@dsdefault");
+																																	if (!skip)
+																																	{
+																																		this.Options.p = "dsdefault";
+																																	}
+																																	else
+																																	{
+																																		skip = !name.Equals("@phone");
+																																		if (!skip)
+																																		{
+																																			this.Options.p = "phone";
+																																		}
+																																		else
+																																		{
+																																			skip = !name.Equals("@phoneinfo");
+																																			if (!skip)
+																																			{
+																																				this.Options.p = "phoneinfo";
+																																				this.Options.U = "info";
+																																			}
+																																			else
+																																			{
+																																				skip = !name.Equals("@" + Constants.R);
+																																				if (!skip)
+																																				{
+																																					this.Options.x = value;
+																																				}
+																																				else
+																																				{
+																																					skip = !formatGiven;
+																																					if (!skip)
+																																					{
+																																						this.Options.p = value;
+																																					}
+																																					else
+																																					{
+																																						skip = !name.StartsWith("@ns:");
+																																						if (!skip)
+																																						{
+																																							KeyValue declaration = new KeyValue();
+																																							declaration.V("xml" + StringHelper2.S(name, 1) + "=" + value);
+																																							skip = declaration.j == null;
+																																							if (!skip)
+																																							{
+																																								input.et(declaration.j, declaration.f);
+																																							}
+																																						}
+																																						else
+																																						{
+																																							skip = !name.StartsWith("@xmlns:");
+																																							if (!skip)
+																																							{
+																																								KeyValue declaration = new KeyValue();
+																																								declaration.V(StringHelper2.S(name, 1) + "=" + value);
+																																								skip = declaration.j == null;
+																																								if (!skip)
+																																								{
+																																									input.et(declaration.j, declaration.f);
+																																								}
+																																							}
+																																							else
+																																							{
+																																								input.eI(name, (ItemList)null);
+																																							}
+																																						}
+																																					}
+																																				}
+																																			}
+																																		}
+																																	}
+																																}
+																															}
+																														}
+																													}
+																												}
+																											}
+																										}
+																									}
+																								}
+																							}
+																						}
+																					}
+																				}
+																			}
+																		}
+																	}
+																}
+															}
+														}
+													}
+												}
+											}
+										}
+									}
+								}
+							}
+						}
+					}
+				}
+				index++;
+			}
+		}
+		public void PushCallback(IStepHandler handler)
+		{
+			this.callbacks.l(handler);
+		}
+		public void PushInput(Item item)
+		{
+			inputs.l(item);
+		}
+		public void InvokeCallback(Item item)
+		{
+			IStepHandler handler = GetCallback();
+			handler.Is(this, item);
+		}
+		public void InvokeTopCallback(Item item)
+		{
+			IStepHandler handler = (IStepHandler)this.callbacks.M(0);
+			handler.Is(this, item);
+		}
+		public void PushMeta(Item item)
+		{
+			metas.l(item);
+		}
+		public void PushOutput(Item item)
+		{
+			outputs.l(item);
+		}
+		public void InsertCallback(IStepHandler handler)
+		{
+			this.callbacks.l(handler, 0);
+		}
+		public void SetPhase(int phase)
+		{
+			Phase = phase;
+		}
+		public void SetHandlerBlob(BinaryBlob blob)
+		{
+			Handler = blob;
+		}
+		public BinaryBlob GetHandlerValue()
+		{
+			BinaryBlob blob = Handler;
+			return blob;
+		}
+		public RequestOptions GetOptions()
+		{
+			RequestOptions options = this.Options;
+			return options;
+		}
+		public object GetObject(string name)
+		{
+			string key;
+			object value;
+			bool found = name != null;
+			if (!found)
+			{
+				value = null;
+			}
+			else
+			{
+				key = name.ToUpper();
+				found = objects.ContainsKey(key);
+				if (!found)
+				{
+					value = null;
+				}
+				else
+				{
+					value = objects.q(key);
+				}
+			}
+			return value;
+		}
+		public void SetObject(string name, object value)
+		{
+			string key;
+			bool present = name != null;
+			if (!present)
+			{
+				throw new ConnectorException("mirorel:setObject", "The 'objName' can not be null.");
+			}
+			key = name.ToUpper();
+			present = value != null;
+			if (!present)
+			{
+				present = objects.ContainsKey(key);
+				if (present)
+				{
+					objects.Remove(key);
+				}
+			}
+			else
+			{
+				objects.E(key, value);
+			}
+		}
+	}
+}

@@ -1,0 +1,217 @@
+using System;
+namespace Twitter.Connector
+{
+	internal sealed class InfoElement : Directive
+	{
+		private ItemDefinition definition;
+		private string name = null;
+		private ServiceOperation operation = null;
+		public InfoElement(ItemDefinition definition)
+		{
+			this.definition = definition;
+			this.name = Descriptor.J(definition);
+			string description = "";
+			string keywords = "";
+			string title = "";
+			string treatAs = "list";
+			string url = "";
+			string properties = "";
+			int validate = -1;
+			string compileOptions = "";
+			string connection = "";
+			string restrictUser = "";
+			string restrictRole = "";
+			IndexTable<string, string> others = new IndexTable<string, string>();
+			ItemLoader.G(this.definition.FF());
+			Cursor cursor = this.definition.W.Y();
+			while (cursor.LH())
+			{
+				AttributeNode attribute = (AttributeNode)cursor.Lg();
+				string attrName = attribute.V();
+				string attrValue = attribute.C();
+				bool skip = !attrName.StartsWith("desc");
+				if (!skip)
+				{
+					description = attrValue;
+				}
+				else
+				{
+					skip = !attrName.StartsWith("title");
+					if (!skip)
+					{
+						title = attrValue;
+					}
+					else
+					{
+						skip = !attrName.StartsWith("url");
+						if (!skip)
+						{
+							url = attrValue;
+						}
+						else
+						{
+							skip = !attrName.ToLower().Equals("treatas");
+							if (!skip)
+							{
+								treatAs = attrValue;
+							}
+							else
+							{
+								skip = !attrName.ToLower().Equals("keywords");
+								if (!skip)
+								{
+									keywords = attrValue;
+								}
+								else
+								{
+									skip = !attrName.ToLower().StartsWith("prop");
+									if (!skip)
+									{
+										properties = attrValue;
+									}
+									else
+									{
+										skip = !attrName.ToLower().Equals("validate");
+										if (!skip)
+										{
+											validate = ((attrValue.ToLower().Equals("true")) ? 1 : 0);
+										}
+										else
+										{
+											skip = !attrName.ToLower().Equals("compileoptions");
+											if (!skip)
+											{
+												compileOptions = attrValue;
+											}
+											else
+											{
+												skip = !attrName.ToLower().Equals("connection");
+												if (!skip)
+												{
+													connection = attrValue;
+												}
+												else
+												{
+													skip = !attrName.ToLower().Equals("restrictuser");
+													if (!skip)
+													{
+														restrictUser = attrValue;
+													}
+													else
+													{
+														skip = !attrName.ToLower().Equals("restrictrole");
+														if (!skip)
+														{
+															restrictRole = attrValue;
+														}
+														else
+														{
+															skip = !attribute.B().Equals("other");
+															if (!skip)
+															{
+																others.V("other:" + attrName, attrValue);
+															}
+															else
+															{
+																throw new DirectiveException(GetName(), "Attribute " + attrName + " is not recognized by Info keyword.", this.definition);
+															}
+														}
+													}
+												}
+											}
+										}
+									}
+								}
+							}
+						}
+					}
+				}
+			}
+			try
+			{
+				TextBuilder text = new TextBuilder();
+				text.Ft("<").Ft(GetName()).Ft(" description=\"").Ft(description);
+				text.Ft("\" keywords=\"").Ft(keywords);
+				text.Ft("\" title=\"").Ft(title);
+				text.Ft("\" treatas=\"").Ft(treatAs);
+				text.Ft("\" url=\"").Ft(url);
+				text.Ft("\" properties=\"").Ft(properties);
+				text.Ft("\" compileoptions=\"").Ft(compileOptions);
+				text.Ft("\" connection=\"").Ft(connection);
+				text.Ft("\" restrictuser=\"").Ft(restrictUser);
+				text.Ft("\" restrictrole=\"").Ft(restrictRole);
+				Cursor keys = others.i();
+				while (keys.LH())
+				{
+					string key = (string)keys.Lg();
+					text.Ft("\" ").Ft(key).Ft("=\"").Ft(others.M(key));
+				}
+				text.Ft("\" ");
+				bool skip = validate == -1;
+				if (!skip)
+				{
+					text.Ft("validate=\"").Ft((validate == 1) ? "true" : "false").Ft("\" ");
+				}
+				text.Ft(">");
+				ItemList children = this.definition.FH();
+				cursor = children.Y();
+				while (cursor.LH())
+				{
+					ItemDefinition child = (ItemDefinition)cursor.Lg();
+					skip = !(child.e is ItemWrapper);
+					if (!skip)
+					{
+						ItemWrapper wrapper = (ItemWrapper)child.e;
+						wrapper.g = true;
+						text.Ft(ItemWrapper.o(wrapper, null));
+					}
+				}
+				text.Ft("</").Ft(GetName()).Ft(">");
+				this.operation = new ServiceOperation(GetName(), Helpers.w(this.definition.i.cdl));
+				this.operation.Load(text.ToString());
+			}
+			catch (ConnectorException ex)
+			{
+				throw new DirectiveException(GetName(), ex.M(), this.definition);
+			}
+		}
+		public void Render(ExecutionContext context)
+		{
+			context.SetPhase(definition.P);
+			context.Enter(this);
+			context.Leave(this);
+		}
+		public ServiceOperation GetContent()
+		{
+			ServiceOperation result = this.operation;
+			return result;
+		}
+		public string GetName()
+		{
+			string result = this.name;
+			return result;
+		}
+		public void Write(OutputWriter writer)
+		{
+			bool skip = !(writer is ExecutionWriter);
+			if (!skip)
+			{
+				Describe((ExecutionWriter)writer);
+			}
+			else
+			{
+				writer.U(GetName());
+			}
+		}
+		private void Describe(ExecutionWriter writer)
+		{
+			bool skip = definition == null;
+			if (!skip)
+			{
+				writer.S(definition).C();
+			}
+			writer.J("There is nothing to be done when Info Executes").C();
+		}
+		internal static DirectiveDescriptor Descriptor = new DirectiveDescriptor("info", "mirorel:info", "api:info", "arc:info", new string[0]);
+	}
+}

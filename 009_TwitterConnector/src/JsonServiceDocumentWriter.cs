@@ -1,0 +1,94 @@
+using System;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+	/// OData JSON services file outputter
+	/// </summary>
+	internal sealed class JsonServiceDocumentWriter : AtomServiceDocumentWriter
+	{
+        private int entryCount = 0;
+
+		/// <summary>
+		/// outputs a single record from the metadata
+		/// </summary>
+		public override void WriteResourceEntry(ExecutionContext pResult, Item pRow)
+		{
+			if (!bms)
+				InitializeService(pResult);
+
+			bool continueOn = pRow == null || StringHelper.Ry(pRow.h("odata:name"))
+                || Helpers.p(pRow.h("odata:kind"), "FunctionImport");
+			if (!continueOn)
+			{
+				// output comma 
+				if (entryCount > 0)
+				{
+					F.Ft(",");
+				}
+
+				if (this.r > bml)
+				{
+					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"kind\":\"").Ft(JsonEscaper.X(pRow.h("odata:kind"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
+				}
+				else if (this.r > L)
+				{
+					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
+				}
+				else
+				{
+					F.Ft("\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"");
+				}
+				entryCount++;
+
+            }
+            WW(pResult);
+        }
+
+		protected internal override bool CanWriteFlat()
+		{
+			bool returnCode = true;
+
+			return returnCode;
+		}
+
+        protected internal override string GetContentType(ExecutionContext pResult)
+        {
+            string contentType = "application/json;charset=utf-8";
+            return contentType;
+        }
+
+        // Write the service definition
+		protected internal override void WriteServiceHeader(String pDefaultName)
+		{
+			if (this.r >= xPl.P)
+			{
+				F.Ft("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
+			}
+			else if (this.r > xPl.L)
+			{
+				F.Ft("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
+			}
+			else
+			{
+				F.Ft("{\r\n");
+				F.Ft("");
+				F.Ft("\"EntitySets\" : [\r\n");
+			}
+		}
+
+		protected internal override void WriteWorkspaceEnd()
+		{
+			if (this.r > xPl.L)
+			{
+				F.Ft("]}");
+			}
+			else
+			{
+				F.Ft("\r\n]");
+				F.Ft("\r\n}");
+				F.Ft("\r\n}");
+			}
+		}
+	}
+}

@@ -1,0 +1,92 @@
+using System;
+
+namespace Twitter.Connector
+{
+	/// <summary>
+	/// Handler for the mentions timeline. It is not resumable, so the paging token is read but
+	/// never produced here.
+	/// </summary>
+	class MentionsTimelineHandler : TwitterConnectorBase, ICommand
+	{
+
+		public void Execute(IOperationContext container)
+		{
+			Connection = container;
+
+			try
+			{
+				Process(Connection.GetOutput());
+			}
+			catch (Exception e)
+			{
+				throw new ApiException(StringHelper.GetErrDetail(e));
+			}
+
+		}
+
+		private void Process(ExecutionContext2 output)
+		{
+			// Authenticate the call.
+			ConfigureAuthentication();
+
+			string endpoint = "https://api.twitter.com/1.1/statuses/mentions_timeline.json";
+			ItemBag channel = new ItemBag();
+
+			if (!StringHelper.IsNullOrEmpty(Connection.GetInput("min_id")))
+				channel.Add("since_id", Connection.GetInput("min_id"));
+			// nextpagetoken takes priority over max_id, and either one is sent as max_id.
+			if (!StringHelper.IsNullOrEmpty(Connection.GetInput("nextpagetoken")))
+				channel.Add("max_id", Connection.GetInput("nextpagetoken"));
+			else if (!StringHelper.IsNullOrEmpty(Connection.GetInput("max_id")))
+				channel.Add("max_id", Connection.GetInput("max_id"));
+			// Only the exact string "true" enables trim_user and include_entities.
+			if (Connection.GetInput("trim_user").Equals("true"))
+				channel.Add("trim_user", Connection.GetInput("trim_user"));
+			string includeEntities = Connection.GetInput("include_entities");
+			if (includeEntities.Equals("true"))
+				channel.Add("include_entities", includeEntities);
+			channel.Add("tweet_mode", "extended");
+			// The page size is fixed at 200.
+			channel.Add("count", "200");
+
+			RequestInfo channelSettings = new RequestInfo(output);
+			RequestBuilder con = new RequestBuilder(channelSettings);
+
+			string value = this.ExecuteRequest(con, channelSettings, output, "GET", endpoint, channel, null);
+			// RunJsonQuery returns a single page with no resume callback.
+			RunJsonQuery(value, "/json", con.GetResponse());
+
+		}
+
+
+
+		public string Describe()
+		{
+			TextBuilder info = new TextBuilder();
+			info.Append("<mirorel:info " +
+				"desc='Shows recent mentions of a user in status updates / tweets. Can be used " +
+				"to return 800 results at a maximum.'>");
+			info.Append(AuthInputs);
+			info.Append("<input name='min_id' desc='Returns results with an ID greater than (that is, " +
+				"more recent than) the specified ID. There are limits to the number of Tweets which can be accessed " + 
+				"through the API.' />");
+			info.Append("<input name='max_id' desc='Returns results with an ID less than (that is, older than) " +
+				"or equal to the specified ID.' />");
+			info.Append("<input name='nextpagetoken' desc='A universal token representing the next page of results. " +
+				"In this instance we use max_id.' />");
+			info.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include " +
+				"a user object including only the status authors numerical ID. Default false." +
+				"' values='true,false' default='false' />");
+			info.Append("<input name='include_entities' desc='When set to true, each tweet will include a node called " +
+				"\"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: " +
+				"user_mentions, urls, and hashtags.' values='true," +
+				"false' default='false' />");
+			info.Append(CommonInputs);
+			info.Append(StatusSchema(""));
+			info.Append(EntitiesSchema(""));
+			info.Append(UserSchema("user_"));
+			info.Append("</mirorel:info>");
+			return info.ToString();
+		}
+	}
+}

@@ -1,0 +1,79 @@
+using System;
+using System.Data.Common;
+
+using EvdeFen.Sql;
+
+namespace Twitter.Connector {
+  /// <summary>
+  /// Gets the OAuth access token for the connection and returns it as a row.
+  ///</summary>
+  internal class OAuthTokenQuery : TwitterQueryBase, ICommand, IRowReceiver {
+
+    /// <summary>Gets the OAuth token and writes it to the context.</summary>
+    public void ProcessCallback(IOperationContext context) {
+      this.Context = context;
+      this.Request = context.WA();
+      StringHelper.gI(context.Wu(), this.Request, false);
+      ConnectionHelper.Y(context, this.Request);
+
+      //normalize the callback url
+      if (!(StringHelper.Ry(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
+        || StringHelper.Ry(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
+        String curl = this.Request.LL("callbackurl");
+        if (!curl.EndsWith("/"))
+          curl += "/";
+        this.Request.eP("callbackurl", curl + "?state=" + this.Request.LL("state"));
+        this.Request.eP("state", null);
+      }
+
+      //if it already has a token, skip the auth provider and assume it knows what it's doing
+      if (!StringHelper.Ry(this.Request.LL("token"))) {
+        context.yL("secret_key", this.Request.LL("secret_key"));
+        context.yL("access_token", this.Request.LL("token"));
+        context.Ws();
+      } else {
+        try {
+          // The auth command reads token and secret_key, so the authtoken and authkey inputs are
+          // copied onto those names first.
+          this.Request.eP("token", this.Request.LL("authtoken"));
+          this.Request.eP("secret_key", this.Request.LL("authkey"));
+          context.IR(new TwitterAuthCommand(), this.Request, this);
+        } catch (System.Exception ex) {
+          throw new ApiException(ex);
+        }
+      }
+
+      // Rows collected through CollectResponse during the auth call are written out. When a token
+      // was supplied, Rows stays empty and only the row above is written.
+      for (int index = 0; index < Rows.G(); index++) {
+        Item source = (Item) this.Rows.h(index);
+        Item target = ((RecordAdapter)(object) this.Context.Wn()).B();                    //write a new one
+        target.X(source.i());
+        this.Context.Ws();
+      }
+    }
+
+    /// <summary>Fetches the formatted help for the stored procedure.</summary>
+    /// <returns>The help XML for the stored procedure.</returns>
+    public string GetDescription() {
+      var builder = new TextBuilder();
+      builder.Ft("<mirorel:info                     desc='Gets the OAuth token from Facebook.'>");
+      builder.Ft("<input name='AuthMode'        description='The type of authentication mode to use. Use App for getting authentication tokens via a Windows forms app. Use Web for getting authentication tokens via a Web app.' />");
+      builder.Ft("<input name='AuthToken'       description='The auth token returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Ft("<input name='AuthKey'         description='The AuthKey parameter returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Ft("<input name='Scope'           description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
+      builder.Ft("<input name='Callback_URL'    description='The URL the user will be redirected to after authorizing your application. Only needed when the auth mode is Web. Note that this must match the site URL and app domain you have specified in your Facebook app settings.'/>");
+      builder.Ft("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the to the callback URL in GetAuthURL.'/>");
+      builder.Ft("<output name='Token'          description='The access token used for communication with Facebook.'/>");
+      builder.Ft("<output name='Expires'        description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
+      builder.Ft("</mirorel:info>");
+      var help = builder.ToString();
+      return help;
+    }
+
+    public void CollectResponse(ExecutionContext2 record) {
+      Item item = ((RecordAdapter)(object)record).B();
+      this.Rows.Add(item);
+    }
+  }
+}

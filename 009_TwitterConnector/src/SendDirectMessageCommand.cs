@@ -1,0 +1,143 @@
+using System;
+using System.Text;
+using System.Data.SqlTypes;
+using System.Security.Cryptography.X509Certificates;
+using System.Net.Mail;
+using EvdeFen.CLR.ServiceInterface.Entry;
+using EvdeFen.CLR.Entry.ServiceBase;
+using EvdeFen.CLR.Entry.XMLSource;
+using EvdeFen.CLR.XMLSource.XmlClient;
+using EvdeFen.CLR.Entry.CBinSource;
+using EvdeFen.CLR.Entry.JSONSource;
+using EvdeFen.CLR.SplitSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.XmlClient;
+using EvdeFen.CLR.TableStructureSource.Entry;
+using EvdeFen.CLR.EvdeFenSecurity;
+using EvdeFen.CLR.Memory.XmlClient;
+using EvdeFen.CLR.Utilities.XmlClient;
+using EvdeFen.CLR.Communication.XmlClient;
+using EvdeFen.CLR.Dependencies;
+using EvdeFen.Twitter.Schema;
+namespace Twitter.Connector {
+internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
+{
+    public void Execute(IOperationContext context)
+      {
+        Connection = context;
+      try
+        {
+        this.SendMessage(Connection.Wu());
+      } catch(Exception ex) {
+      throw new ApiException(StringHelper.KL(ex));}
+
+      }
+    /// <summary>
+    /// Sends a direct message as a message_create event. It needs text and recipient_id, and can
+    /// attach media.
+    /// </summary>
+    private void SendMessage(ExecutionContext2 input)
+      {
+      this.RequireAttribute("text");
+      this.ConfigureAuthentication();
+      string url = "https://api.twitter.com/1.1/direct_messages/events/new.json";
+      ItemBag parameters = new ItemBag();
+      if(StringHelper.Ry(Connection.WQ("recipient_id")))
+        {
+        throw ErrorMessages.CreateException("Direct Message Send","Either a recipient_id or recipient_screen_name must be specified when sending a direct message.", new object[0]);
+        }
+      else if(!StringHelper.Ry(Connection.WQ("recipient_id")))
+        {
+        parameters.E("user_id",Connection.WQ("recipient_id"));
+        }
+      parameters.E("text",Connection.WQ("text"));
+      string mediaId = "";
+      // A file path is uploaded first and its returned id is used. MediaId is read only when no
+      // file path is given.
+      if(!StringHelper.Ry(Connection.WQ("MediaFilePath")))
+        {
+        ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
+        if(!StringHelper.Ry(uploads[0].LL("MediaId")))
+          {
+          mediaId = uploads[0].LL("MediaId");
+          }
+        }
+      else if(!StringHelper.Ry(Connection.WQ("MediaId")))
+        {
+        mediaId = Connection.WQ("MediaId");
+        }
+      if(!StringHelper.Ry(mediaId))
+        {
+        parameters.E("media_id",mediaId);
+        }
+      RequestInfo request = new RequestInfo(input);
+      RequestBuilder builder = new RequestBuilder(request);
+      string body = BuildMessageBody(parameters);
+      string response = ExecuteRequest(builder,request,input,"POST",url,parameters,body);
+      RunJsonQuery(response,"/json/event",builder.j());
+      }
+    /// <summary>
+    /// Builds the event JSON body. The attachment path is extended only when a media id exists.
+    /// </summary>
+    private string BuildMessageBody(ItemBag parameters)
+      {
+      string path = "/json/event";
+      JsonBuilder json = new JsonBuilder();
+      json.J(path + "/type","\"message_create\"");
+      path += "/message_create";
+      json.J(path + "/target/recipient_id","\"" + parameters.q("user_id") + "\"");
+      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.q("text") as string) + "\"");
+      if(!StringHelper.Ry((string)parameters.q("media_id")))
+        {
+        path += "/message_data/attachment";
+        json.J(path + "/type",   "\"media\"");
+        json.J(path + "/media/id","\"" + parameters.q("media_id") + "\"");
+        }
+      string body = json.ToString();
+      return body;
+      }
+    private static string EscapeJson(string value)
+      {
+      if(value == null)
+        return "";
+      StringBuilder escaped = new StringBuilder();
+      foreach(char ch in value)
+        {
+        if(ch == '"' || ch == '\\')
+          escaped.Append('\\').Append(ch);
+        else if(ch == '\n')
+          escaped.Append("\\n");
+        else if(ch == '\r')
+          escaped.Append("\\r");
+        else if(ch == '\t')
+          escaped.Append("\\t");
+        else if(ch < ' ')
+          escaped.Append("\\u").Append(((int)ch).ToString("x4"));
+        else
+          escaped.Append(ch);
+        }
+      return escaped.ToString();
+      }
+    public string Describe()
+      {
+      TextBuilder info = new TextBuilder();
+      info.Ft("<mirorel:info desc='Sends a direct message from the authenticated user.'>");
+      info.Ft(AuthInputs);
+      info.Ft("<input name='recipient_screen_name' desc='The Twitter screen name to send the message to.' />");
+      info.Ft("<input name='recipient_id' desc='The Twitter id to send the message to.' />");
+      info.Ft("<input name='text' required='true' desc='The text of the message to send.' />");
+      info.Ft(CommonInputs);
+      info.Ft(DirectMessageSchema(""));
+      info.Ft(UserSchema("sender_"));
+      info.Ft(UserSchema("recipient_"));
+      info.Ft(EntitiesSchema(""));
+      info.Ft("</mirorel:info>");
+      string result = info.ToString();
+      return result;
+      }
+
+    public SendDirectMessageCommand()
+      : base()
+      {
+      }
+    }
+}

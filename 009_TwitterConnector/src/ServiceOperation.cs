@@ -1,0 +1,2231 @@
+using System;
+
+namespace Twitter.Connector
+{
+	internal sealed class ServiceOperation : ServiceBase
+	{
+		public ServiceOperation(string protocol, string name)
+		{
+			serviceName = InfoCheck.K(protocol);
+			Inputs = new ItemList();
+			Outputs = new ItemList();
+			Attributes = new ItemList();
+			NamespacePrefixes = new ItemList();
+			NamespaceUris = new ItemList();
+			Name = name;
+		}
+
+		private bool IsValidationEnabled(int setting)
+		{
+			bool enabled = (setting == -1 ? ValidateDefault : setting == 1);
+			return enabled;
+		}
+
+		public string GetName()
+		{
+			return Name;
+		}
+
+		private string GetOperationName()
+		{
+			if(Helpers.X(Title) || !Name.Equals("MIRORELOperation"))
+			{
+				return Name;
+			}
+			return Title;
+		}
+
+		private TextBuilder BuildExcelRow(string name, string value)
+		{
+			TextBuilder row = new TextBuilder();
+			row.Ft("\n   <Row ss:AutoFitHeight='0'>");
+			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
+			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
+			row.Ft("\n   </Row>");
+			return row;
+		}
+
+		private string BuildUsageText()
+		{
+			string text = "";
+			bool hasOptional = false;
+			bool hasRequired = false;
+			string required = "";
+			string optional = "";
+			text += "\n\n Usage Info \n";
+			text += "-------------\n\n";
+			text = text + " " + FormatLabel("Name") + GetOperationName() + "\n";
+			text = text + " " + FormatLabel("Description") + Description + "\n";
+			text = text + " " + FormatLabel("Methods") + Methods + "\n";
+			if(Attributes.G() == 0)
+			{
+				for(int i = 0; i < Inputs.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					if(argument.j)
+					{
+						hasRequired = true;
+						required += FormatArgument(argument);
+					}
+					else
+					{
+						optional += FormatArgument(argument);
+						hasOptional = true;
+					}
+				}
+				if(hasRequired)
+				{
+					text += "\n Required Input Attributes ";
+					text += "\n---------------------------\n\n";
+					text += required;
+				}
+				if(hasOptional)
+				{
+					text += "\n Optional Input Attributes ";
+					text += "\n---------------------------\n\n";
+					text += optional;
+				}
+				for(int i = 0; i < Outputs.G(); i++)
+				{
+					if(i == 0)
+					{
+						text += "\n Output Attributes ";
+						text += "\n-------------------\n\n";
+					}
+					text += FormatArgument((OperationArgument)Outputs.V(i));
+				}
+			}
+			else
+			{
+				for(int i = 0; i < Attributes.G(); i++)
+				{
+					if(i == 0)
+					{
+						text += "\n Data Attributes ";
+						text += "\n-------------------\n\n";
+					}
+					text += FormatArgument((OperationArgument)Attributes.V(i));
+				}
+			}
+			return text;
+		}
+
+		private string BuildExcelQuery(Item input, string format)
+		{
+			ItemList names = new ItemList();
+			ItemList values = new ItemList();
+			int columns = Outputs.G();
+			if(columns == 0)
+			{
+				columns = 10;
+			}
+			string url = Helpers.i() + "?" + format;
+			string postString = "";
+			bool first = true;
+			ItemList keys = input.M("*");
+			for(int i = 0; i < keys.G(); i++)
+			{
+				string key = (string)keys.V(i);
+				if(key.StartsWith("@"))
+				{
+					continue;
+				}
+				ItemList keyValues = input.yQ(key, true);
+				for(int j = 0; j < keyValues.G(); j++)
+				{
+					names.Add(key);
+					values.Add((string)keyValues.V(j));
+					if(!first)
+					{
+						postString += "&amp;";
+					}
+					string encodedKey = Helpers.o(key);
+					postString = postString + encodedKey + "=[&quot;" + encodedKey + (j + 1) + "&quot;,&quot;" + encodedKey + "&quot;]";
+					first = false;
+				}
+			}
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				KnownAttribute attribute = Helpers.hV(argument.f);
+				if(attribute == null || attribute.bls || attribute.t)
+				{
+					continue;
+				}
+				if(!argument.j && argument.J == null)
+				{
+					continue;
+				}
+				if(names.Contains(argument.f))
+				{
+					continue;
+				}
+				names.Add(argument.f);
+				values.Add((argument.J == null) ? "" : argument.J);
+				if(!first)
+				{
+					postString += "&amp;";
+				}
+				string encodedName = Helpers.o(argument.f);
+				postString = postString + encodedName + "=[&quot;" + encodedName + "&quot;,&quot;" + encodedName + "&quot;]";
+				first = false;
+			}
+			int resultRow = names.G() + 4;
+			TextBuilder sheet = new TextBuilder();
+			sheet.Ft("\n<?xml version='1.0'?>");
+			sheet.Ft("\n<?mso-application progid='Excel.Sheet'?>");
+			sheet.Ft("\n<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Ft("\n xmlns:o='urn:schemas-microsoft-com:office:office'");
+			sheet.Ft("\n xmlns:x='urn:schemas-microsoft-com:office:excel'");
+			sheet.Ft("\n xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Ft("");
+			sheet.Ft("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
+			sheet.Ft("\n  <Author>MelmeTro Excel Generator</Author>");
+			sheet.Ft("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
+			sheet.Ft("\n  <Created>" + Helpers.o() + "</Created>");
+			sheet.Ft("\n  <Company>MelmeTro</Company>");
+			sheet.Ft("\n  <Version>12.00</Version>");
+			sheet.Ft("\n </DocumentProperties>");
+			sheet.Ft("\n <Styles>");
+			sheet.Ft("\n  <Style ss:ID='s82'>");
+			sheet.Ft("\n   <Borders>");
+			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Ft("\n   </Borders>");
+			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Bold='1'/>");
+			sheet.Ft("\n  </Style>");
+			sheet.Ft("\n  <Style ss:ID='s83'>");
+			sheet.Ft("\n   <Borders>");
+			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Ft("\n   </Borders>");
+			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Italic='1'/>");
+			sheet.Ft("\n  </Style>");
+			sheet.Ft("\n </Styles>");
+			sheet.Ft("\n");
+			sheet.Ft("\n <Worksheet ss:Name='" + GetOperationName() + "'>");
+			sheet.Ft("\n  <Names>");
+			sheet.Ft("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
+			sheet.Ft("\n  </Names>");
+			sheet.Ft("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
+			for(int i = 0; i < names.G(); i++)
+			{
+				if(i == 0)
+				{
+					sheet.Ft("\n   <Row ss:AutoFitHeight='0'>");
+					sheet.Ft("\n    <Cell ss:StyleID='s82'><Data ss:Type='String'>Input Parameters</Data></Cell>");
+					sheet.Ft("\n    <Cell ss:StyleID='s83'><Data ss:Type='String'>(Please enable data connections to retrieve data from the service.)</Data></Cell>");
+					for(int cell = 0; cell < 25; cell++)
+					{
+						sheet.Ft("\n    <Cell ss:StyleID='s83'/>");
+					}
+					sheet.Ft("\n   </Row>");
+				}
+				sheet.Ft(BuildExcelRow((string)names.V(i), (string)values.V(i)));
+			}
+			sheet.Ft("\n  </Table>");
+			sheet.Ft("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
+			sheet.Ft("\n   <RefreshOnFileOpen/>");
+			sheet.Ft("\n   <Name>MelmeTro_Result_Range</Name>");
+			sheet.Ft("\n   <AutoFormatFont/>");
+			sheet.Ft("\n   <AutoFormatPattern/>");
+			sheet.Ft("\n   <QuerySource>");
+			sheet.Ft("\n    <QueryType>Web</QueryType>");
+			sheet.Ft("\n    <EnableRedirections/>");
+			sheet.Ft("\n    <RefreshedInXl9/>");
+			sheet.Ft("\n    <URLString x:HRef='" + url + "'/>");
+			sheet.Ft("\n    <WebPostString>" + postString + "</WebPostString>");
+			sheet.Ft("\n    <HTMLTables>");
+			sheet.Ft("\n     <Number>1</Number>");
+			sheet.Ft("\n    </HTMLTables>");
+			sheet.Ft("\n    <VersionLastEdit>3</VersionLastEdit>");
+			sheet.Ft("\n    <VersionLastRefresh>3</VersionLastRefresh>");
+			for(int i = 0; i < names.G(); i++)
+			{
+				string name = (string)names.V(i);
+				sheet.Ft("\n    <Parameter>");
+				sheet.Ft("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
+				sheet.Ft("\n     <SQLType>Character</SQLType>");
+				sheet.Ft("\n     <ParameterType>Formula</ParameterType>");
+				sheet.Ft("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
+				sheet.Ft("\n     <NonDefaultName/>");
+				sheet.Ft("\n     <RefreshOnChange/>");
+				sheet.Ft("\n    </Parameter>");
+			}
+			sheet.Ft("\n   </QuerySource>");
+			sheet.Ft("\n  </QueryTable>");
+			sheet.Ft("\n </Worksheet>");
+			sheet.Ft("\n</Workbook>");
+			return sheet.ToString();
+		}
+
+		private string BuildPhoneHtml()
+		{
+			TextBuilder html = new TextBuilder();
+			string title = Title;
+			if(title == null)
+			{
+				title = GetOperationName();
+			}
+			html.Ft(HtmlBuilder.B(title));
+			html.Ft("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
+			html.Ft("    <h1>").Ft(title).Ft("</h1>\n");
+			html.Ft("  </div>\n");
+			html.Ft("  <p>").Ft(Description).Ft("</p>\n");
+			TextBuilder required = new TextBuilder();
+			TextBuilder optional = new TextBuilder();
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				KnownAttribute attribute = Helpers.hV(argument.f);
+				if(attribute == null || attribute.bls || attribute.t)
+				{
+					continue;
+				}
+				string field = HtmlBuilder.i(argument.f, "id" + i, argument.V, argument.J, argument.L, argument.B);
+				if(argument.j)
+				{
+					required.Ft(field);
+				}
+				else
+				{
+					optional.Ft(field);
+				}
+			}
+			html.Ft("  <form action=\"").Ft(Helpers.i() + "?@phone").Ft("\" method=\"post\">\n");
+			if(required.q() > 0)
+			{
+				html.Ft("    <h3>Required Parameters</h3>\n");
+				html.Ft(required);
+			}
+			if(optional.q() > 0)
+			{
+				html.Ft("    <div data-role=\"collapsible\" data-collapsed=\"true\">\n      <h3>Optional Parameters</h3>\n");
+				html.Ft(optional);
+				html.Ft("</div>\n");
+			}
+			html.Ft("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
+			html.Ft(HtmlBuilder.E());
+			return html.ToString();
+		}
+
+		public void Load(string script)
+		{
+			if(!Helpers.X(script))
+			{
+				Inputs = new ItemList();
+				Outputs = new ItemList();
+				Attributes = new ItemList();
+				try
+				{
+					parser = new InfoParser(this, this);
+					parser.h(true);
+					parser.l(script);
+				}
+				catch(Exception)
+				{
+				}
+			}
+		}
+
+		public void Respond(ExecutionContext context)
+		{
+			if(context.Options.p != null && context.Options.p.Equals("infocon"))
+			{
+				string usage = BuildUsageText();
+				context.Options.f = ByteEncoder.jf(usage);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("wsdl"))
+			{
+				string wsdl = new WsdlGenerator().i(this, context.GetInput());
+				context.Options.f = ByteEncoder.jf(wsdl);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("googlegadgetinfo"))
+			{
+				string gadget = BuildGadgetXml();
+				if(context.GetItem("") != null)
+				{
+					context.GetItem("").eb("Content-Type", "application/xml");
+				}
+				context.Options.f = ByteEncoder.jf(gadget);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("iqy"))
+			{
+				string format = "@html";
+				if(Helpers.w("ex_non_rss", context.Options))
+				{
+					format = "@html-x";
+				}
+				string query = BuildExcelQuery(context.GetInput(), format);
+				if(context.GetItem("") != null)
+				{
+					context.GetItem("").eb("Content-Type", "application/vnd.ms-excel");
+					context.GetItem("").eb("Content-Disposition", "attachment; filename=" + GetOperationName() + ".xml");
+				}
+				context.Options.f = ByteEncoder.jf(query);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("infoxml"))
+			{
+				string info = BuildXmlInfo();
+				context.Options.f = ByteEncoder.jf(info);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("info-j"))
+			{
+				context.GetItem("").eb("Content-Type", "application/json;charset=utf-8");
+				string info = BuildJsonInfo();
+				context.Options.f = ByteEncoder.jf(info);
+			}
+			else if(context.Options.p != null && context.Options.p.Equals("phoneinfo"))
+			{
+				string info = BuildPhoneHtml();
+				context.Options.f = ByteEncoder.jf(info);
+			}
+			else
+			{
+				string title;
+				string description;
+				if(Title != null && !Title.Equals(""))
+				{
+					title = Title;
+				}
+				else
+				{
+					title = GetOperationName();
+				}
+				if(Description != null && !Description.Equals(""))
+				{
+					description = Description;
+				}
+				else
+				{
+					description = "Usage information for the operation " + GetOperationName() + ".";
+				}
+				if(DescribesApi)
+				{
+					description = "";
+					for(int i = 0; i < NoInfoMessages.Length; i++)
+					{
+						description = description + NoInfoMessages[i] + " ";
+					}
+				}
+				Item meta = context.GetMeta();
+				meta.eb("rss:title", title);
+				meta.eb("rss:description", description);
+				meta.eb("info:methods", Methods);
+				meta.eb("info:keywords", Keywords);
+				meta.eb("info:url", Url);
+				meta.eb("info:treatas", TreatAs);
+				meta.eb("info:properties", Properties);
+				meta.eb("info:connection", Connection);
+				meta.eb("info:restrictuser", RestrictUser);
+				meta.eb("info:restrictrole", RestrictRole);
+				Item output = context.GetOutputItem();
+				output.et("info", "http://www.connector.example/ns/v2/info");
+				if(Format == ModeFull)
+				{
+					output.eb("info:type", "summary");
+					output.eb("info:name", title);
+					output.eb("info:title", title);
+					output.eb("info:description", description);
+					output.eb("info:methods", Methods);
+					output.eb("info:keywords", Keywords);
+					output.eb("info:url", Url);
+					output.eb("info:treatas", TreatAs);
+					output.eb("info:properties", Properties);
+					output.eb("info:connection", Connection);
+					output.eb("info:restrictuser", RestrictUser);
+					output.eb("info:restrictrole", RestrictRole);
+					Cursor cursor = OtherInfo.C();
+					while(cursor.LH())
+					{
+						string key = (string)cursor.Lg();
+						string value = (string)OtherInfo.q(key);
+						output.eb("other:" + key, value);
+					}
+					context.InvokeCallback(output);
+				}
+				ItemList dataNames = new ItemList();
+				if(Attributes.G() != 0)
+				{
+					for(int i = 0; i < Attributes.G(); i++)
+					{
+						output.Le("*");
+						OperationArgument argument = (OperationArgument)Attributes.V(i);
+						if(!Helpers.aj(argument.f, NameFilter))
+						{
+							continue;
+						}
+						output.eb("info:type", "data");
+						output.eb("info:name", argument.f);
+						dataNames.Add(argument.f);
+						output.eb("info:datatype", argument.A);
+						output.eb("info:description", argument.L);
+						output.eb("info:required", argument.j ? "true" : "false");
+						output.eb("info:iskey", argument.ble.ToString());
+						output.eb("info:isreadonly", argument.blf.ToString());
+						output.eb("info:normalized", argument.blg.ToString());
+						output.eb("info:isnullable", argument.blh.ToString());
+						output.eb("info:properties", argument.G);
+						output.eb("info:columnsize", argument.O);
+						output.eb("info:precision", argument.N);
+						output.eb("info:other", argument.q);
+						output.eb("info:alias", argument.K);
+						output.eb("info:scale", argument.S);
+						output.eb("info:references", argument.y);
+						output.eb("info:relationships", argument.p);
+						if(argument.B != null && argument.B.G() > 0)
+						{
+							output.eI("info:value", argument.B);
+						}
+						output.eb("info:default", argument.J);
+						Cursor cursor = argument.u.C();
+						while(cursor.LH())
+						{
+							string key = (string)cursor.Lg();
+							string value = (string)argument.u.q(key);
+							output.eb("other:" + key, value);
+						}
+						context.InvokeCallback(output);
+					}
+				}
+				if(Format == ModeFull || Format == ModeNoInputs)
+				{
+					for(int i = 0; i < Inputs.G(); i++)
+					{
+						output.Le("*");
+						OperationArgument argument = (OperationArgument)Inputs.V(i);
+						if(!Helpers.aj(argument.f, NameFilter) || dataNames.Contains(argument.f))
+						{
+							continue;
+						}
+						output.eb("info:type", "input");
+						output.eb("info:name", argument.f);
+						output.eb("info:datatype", argument.A);
+						output.eb("info:description", argument.L);
+						output.eb("info:required", argument.j ? "true" : "false");
+						output.eb("info:group", argument.H ?? "");
+						output.eb("info:source", argument.t);
+						output.eb("info:style", argument.V);
+						output.eb("info:other", argument.q);
+						output.eb("info:alias", argument.K);
+						if(argument.B != null && argument.B.G() > 0)
+						{
+							output.eI("info:value", argument.B);
+						}
+						output.eb("info:default", argument.J);
+						Cursor cursor = argument.u.C();
+						while(cursor.LH())
+						{
+							string key = (string)cursor.Lg();
+							string value = (string)argument.u.q(key);
+							output.eb("other:" + key, value);
+						}
+						context.InvokeCallback(output);
+					}
+				}
+				if(Attributes.G() == 0)
+				{
+					if(Format == ModeFull || Format == ModeNoNamespaces)
+					{
+						for(int i = 0; i < NamespacePrefixes.G(); i++)
+						{
+							output.Le("*");
+							string prefix = (string)NamespacePrefixes.V(i);
+							string uri = (string)NamespaceUris.V(i);
+							output.eb("info:prefix", prefix);
+							output.eb("info:namespace", uri);
+							output.eb("info:type", "namespace");
+							context.InvokeCallback(output);
+						}
+					}
+					if(Format == ModeFull || Format == ModeNoOutputs)
+					{
+						for(int i = 0; i < Outputs.G(); i++)
+						{
+							output.Le("*");
+							OperationArgument argument = (OperationArgument)Outputs.V(i);
+							if(!Helpers.aj(argument.f, NameFilter))
+							{
+								continue;
+							}
+							string prefix = "";
+							string localName = argument.f;
+							int colon = localName.IndexOf(':');
+							if(colon != -1)
+							{
+								prefix = StringHelper2.N(localName, 0, colon);
+								localName = StringHelper2.S(localName, colon + 1);
+							}
+							else if(NamespacePrefixes.G() > 0)
+							{
+								prefix = (string)NamespacePrefixes.V(0);
+							}
+							output.eb("info:type", "output");
+							output.eb("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
+							output.eb("info:datatype", argument.A);
+							output.eb("info:description", argument.L);
+							output.eb("info:columnsize", argument.O);
+							output.eb("info:precision", argument.N);
+							output.eb("info:other", argument.q);
+							output.eb("info:alias", argument.K);
+							if(!Helpers.X(prefix))
+							{
+								int index = 0;
+								for(; index < NamespacePrefixes.G(); index++)
+								{
+									if(prefix.Equals((string)NamespacePrefixes.V(index)))
+									{
+										output.eb("info:ns", (string)NamespaceUris.V(index));
+										break;
+									}
+								}
+								if(index == NamespacePrefixes.G())
+								{
+									output.eb("info:ns", "http://www.connector.example/ns/v2/anonymous/");
+								}
+							}
+							Cursor cursor = argument.u.C();
+							while(cursor.LH())
+							{
+								string key = (string)cursor.Lg();
+								string value = (string)argument.u.q(key);
+								output.eb("other:" + key, value);
+							}
+							context.InvokeCallback(output);
+						}
+					}
+				}
+			}
+		}
+
+		private string BuildGadgetXml()
+		{
+			string height = "600";
+			string width = "800";
+			string author = "MelmeTro Gadget Generator";
+			string authorEmail = "info@connector.example";
+			string scrolling = "true";
+			string icon = "http://www.connector.example/favicon.ico";
+			string titleUrl = "http://www.connector.example";
+			string xml = "";
+			string href = Helpers.i();
+			href += "?@igoogle";
+			xml += "<?xml version=\"1.0\" encoding=\"UTF-8\" ?>";
+			xml += "\n\t<Module>";
+			xml = xml + "\n\t\t<ModulePrefs title=\"" + Title + "\"";
+			xml = xml + "\n\t\t\t title_url=\"" + titleUrl + "\"";
+			xml = xml + "\n\t\t\t height=\"" + height + "\"";
+			xml = xml + "\n\t\t\t width=\"" + width + "\"";
+			xml = xml + "\n\t\t\t author=\"" + author + "\"";
+			xml = xml + "\n\t\t\t author_email=\"" + authorEmail + "\"";
+			xml = xml + "\n\t\t\t scrolling=\"" + scrolling + "\">";
+			xml = xml + "\n\t\t\t<Icon>" + icon + "</Icon>";
+			xml += "\n\t\t</ModulePrefs>";
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				string dataType = "string";
+				string required = "false";
+				string enumValues = "";
+				if(argument.j)
+				{
+					required = "true";
+				}
+				if(argument.B != null && argument.B.G() > 0)
+				{
+					for(int j = 0; j < argument.B.G(); j++)
+					{
+						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.V(j) + "\"/>";
+					}
+					dataType = "enum";
+				}
+				xml = xml + "\n\t\t<UserPref name=\"" + argument.f + "\" display_name=\"" + argument.L + "\"";
+				xml = xml + " datatype=\"" + dataType + "\"";
+				xml = xml + " default_value=\"" + argument.J + "\"";
+				xml = xml + " required=\"" + required;
+				if(enumValues.Length > 0)
+				{
+					xml = xml + "\">" + enumValues + "\n\t\t</UserPref>";
+				}
+				else
+				{
+					xml += "\"/>";
+				}
+			}
+			xml = xml + "\n\t\t<Content preferred_width=\"" + width + "\" preferred_height=\"" + height + "\" type=\"url\" href=\"" + href + "\"/>";
+			xml += "\n\t</Module>";
+			return xml;
+		}
+
+		public void OnStatusText(string text)
+		{
+		}
+
+		public void OnMessage(string text)
+		{
+		}
+
+		public void ReadMetaElements(string prefix, string element, string text, bool closed)
+		{
+			ItemDefinition definition = parser.cda;
+			if(element.Equals("info"))
+			{
+				for(int i = 0; i < definition.W.G(); i++)
+				{
+					AttributeNode node = (AttributeNode)definition.W.V(i);
+					string key = node.V().ToLower();
+					string value = node.C();
+					if(key.StartsWith("desc"))
+					{
+						Description = value;
+					}
+					else if(key.StartsWith("url"))
+					{
+						Url = value;
+					}
+					else if(key.StartsWith("title"))
+					{
+						Title = value;
+					}
+					else if(key.StartsWith("style"))
+					{
+						Style = value;
+					}
+					else if(key.Equals("link"))
+					{
+						Link = value;
+					}
+					else if(StringHelper2.V(key, "strict"))
+					{
+						Strict = value.ToLower().Equals("true");
+					}
+					else if(StringHelper2.V(key, "treatas"))
+					{
+						TreatAs = value;
+					}
+					else if(StringHelper2.V(key, "keywords"))
+					{
+						Keywords = value;
+					}
+					else if(key.StartsWith("prop"))
+					{
+						Properties = value;
+					}
+					else if(StringHelper2.V(key, "validate"))
+					{
+						Validate = value.ToLower().Equals("true") ? 1 : 0;
+					}
+					else if(StringHelper2.V(key, "compileoptions"))
+					{
+						compileOptions = ParseCompileOptions(value);
+					}
+					else if(StringHelper2.V(key, "connection"))
+					{
+						Connection = value;
+					}
+					else if(StringHelper2.V(key, "restrictuser"))
+					{
+						RestrictUser = value;
+					}
+					else if(StringHelper2.V(key, "restrictrole"))
+					{
+						RestrictRole = value;
+					}
+					else if(node.B().Equals("other"))
+					{
+						OtherInfo.E(key, value);
+					}
+				}
+			}
+			else if(element.Equals("input"))
+			{
+				OperationArgument argument = new OperationArgument();
+				for(int i = 0; i < definition.W.G(); i++)
+				{
+					AttributeNode node = (AttributeNode)definition.W.V(i);
+					string key = node.V().ToLower();
+					string value = node.C();
+					string space = node.B().ToLower();
+					if(space.Equals("other"))
+					{
+						argument.u.E(key, value);
+					}
+					else if(key.StartsWith("desc"))
+					{
+						argument.L = value;
+					}
+					else if(key.StartsWith("nam"))
+					{
+						argument.f = value;
+					}
+					else if(key.StartsWith("req"))
+					{
+						argument.j = value.ToLower().Equals("true");
+					}
+					else if(key.StartsWith("def"))
+					{
+						argument.J = value;
+					}
+					else if(key.StartsWith("type"))
+					{
+						argument.A = value;
+					}
+					else if(key.StartsWith("value"))
+					{
+						argument.B = Helpers.ap(value, ",");
+						for(int j = 0; j < argument.B.G(); j++)
+						{
+							string allowed = (string)argument.B.V(j);
+							argument.B.E(allowed.Trim(), j);
+						}
+					}
+					else if(key.StartsWith("style"))
+					{
+						argument.V = value;
+					}
+					else if(key.Equals("source") || key.Equals("src"))
+					{
+						argument.t = value;
+						KnownAttribute attribute = Helpers.hV(argument.t);
+						if(attribute == null || attribute.bls || attribute.t)
+						{
+							argument.t = null;
+						}
+						else
+						{
+							argument.t = attribute.u;
+						}
+					}
+					else if(key.Equals("group"))
+					{
+						argument.H = value;
+					}
+					else if(key.StartsWith("key"))
+					{
+						argument.ble = value.ToLower().Equals("true");
+					}
+					else if(key.StartsWith("prop"))
+					{
+						argument.G = value;
+					}
+					else if(key.StartsWith("other"))
+					{
+						argument.q = value;
+					}
+					else if(key.StartsWith("alias"))
+					{
+						argument.K = value;
+					}
+					else if(key.StartsWith("validate"))
+					{
+						argument.U = value.ToLower().Equals("true") ? 1 : 0;
+					}
+				}
+				Inputs.X(argument);
+			}
+			else if(element.Equals("attr"))
+			{
+				OperationArgument argument = new OperationArgument();
+				bool nullableSet = false;
+				for(int i = 0; i < definition.W.G(); i++)
+				{
+					AttributeNode node = (AttributeNode)definition.W.V(i);
+					string key = node.V().ToLower();
+					string space = node.B().ToLower();
+					string value = node.C();
+					if(space.Equals("other"))
+					{
+						argument.u.E(key, value);
+					}
+					else if(key.StartsWith("desc"))
+					{
+						argument.L = value;
+					}
+					else if(key.StartsWith("nam"))
+					{
+						argument.f = value;
+					}
+					else if(key.StartsWith("style"))
+					{
+						argument.V = value;
+					}
+					else if(key.StartsWith("req"))
+					{
+						argument.j = value.ToLower().Equals("true");
+					}
+					else if(key.StartsWith("def"))
+					{
+						argument.J = value;
+					}
+					else if(key.StartsWith("type"))
+					{
+						argument.A = value;
+					}
+					else if(key.StartsWith("value"))
+					{
+						argument.B = Helpers.ap(value, ",");
+						for(int j = 0; j < argument.B.G(); j++)
+						{
+							string allowed = (string)argument.B.V(j);
+							argument.B.E(allowed.Trim(), j);
+						}
+					}
+					else if(key.StartsWith("key"))
+					{
+						argument.ble = value.ToLower().Equals("true");
+						if(!nullableSet)
+						{
+							argument.blh = !argument.ble;
+						}
+					}
+					else if(key.StartsWith("readonly"))
+					{
+						argument.blf = value.ToLower().Equals("true");
+					}
+					else if(key.StartsWith("normalized"))
+					{
+						argument.blg = value.ToLower().Equals("true");
+					}
+					else if(key.StartsWith("isnullable"))
+					{
+						argument.blh = value.ToLower().Equals("true");
+						nullableSet = true;
+					}
+					else if(key.StartsWith("prop"))
+					{
+						argument.G = value;
+					}
+					else if(StringHelper2.V(key, "columnsize"))
+					{
+						argument.O = value;
+					}
+					else if(StringHelper2.V(key, "precision"))
+					{
+						argument.N = value;
+					}
+					else if(StringHelper2.V(key, "decimaldigits") || StringHelper2.V(key, "numericscale") || StringHelper2.V(key, "scale"))
+					{
+						argument.S = value;
+					}
+					else if(key.StartsWith("other"))
+					{
+						argument.q = value;
+					}
+					else if(key.StartsWith("alias"))
+					{
+						argument.K = value;
+					}
+					else if(key.StartsWith("reference"))
+					{
+						argument.y = value;
+					}
+					else if(key.StartsWith("validate"))
+					{
+						argument.U = value.ToLower().Equals("true") ? 1 : 0;
+					}
+					else if(key.StartsWith("relationships"))
+					{
+						argument.p = value;
+					}
+				}
+				Attributes.X(argument);
+			}
+			else if(element.Equals("ns"))
+			{
+				KeyValue ns = new KeyValue();
+				for(int i = 0; i < definition.W.G(); i++)
+				{
+					AttributeNode node = (AttributeNode)definition.W.V(i);
+					string key = node.V().ToLower();
+					string value = node.C();
+					if(key.StartsWith("pref"))
+					{
+						ns.j = value;
+					}
+					else if(key.StartsWith("name"))
+					{
+						ns.f = value;
+					}
+				}
+				ns.M(ns.j, ns.f);
+				if(ns.j != null)
+				{
+					NamespacePrefixes.X(ns.j);
+					NamespaceUris.X(ns.f);
+				}
+			}
+			else if(element.Equals("output"))
+			{
+				OperationArgument argument = new OperationArgument();
+				for(int i = 0; i < definition.W.G(); i++)
+				{
+					AttributeNode node = (AttributeNode)definition.W.V(i);
+					string key = node.V().ToLower();
+					string space = node.B().ToLower();
+					string value = node.C();
+					if(space.Equals("other"))
+					{
+						argument.u.E(key, value);
+					}
+					else if(key.StartsWith("desc"))
+					{
+						argument.L = value;
+					}
+					else if(key.Equals("name"))
+					{
+						argument.f = value;
+					}
+					else if(key.StartsWith("type"))
+					{
+						argument.A = value;
+					}
+					else if(key.Equals("group"))
+					{
+						argument.H = value;
+					}
+					else if(StringHelper2.V(key, "columnsize"))
+					{
+						argument.O = value;
+					}
+					else if(StringHelper2.V(key, "precision"))
+					{
+						argument.N = value;
+					}
+					else if(key.StartsWith("other"))
+					{
+						argument.q = value;
+					}
+					else if(key.StartsWith("alias"))
+					{
+						argument.K = value;
+					}
+				}
+				Outputs.X(argument);
+			}
+		}
+
+		public void OnWarningText(string text)
+		{
+		}
+
+		public void OnCodeMessage(int code, string text)
+		{
+		}
+
+		public void OnArgsMessage(string text, string[] args)
+		{
+		}
+
+		public void OnErrorText(string text)
+		{
+		}
+
+		public void OnDebugText(string text)
+		{
+		}
+
+		public void OnInfoText(string text)
+		{
+		}
+
+		public void OnNamedValue(string name, string value)
+		{
+		}
+
+		public void OnLinkAdded(string prefix, string name, string value, bool closed)
+		{
+		}
+
+		public void OnPairValue(string name, string value)
+		{
+		}
+
+		private string FormatArgument(OperationArgument argument)
+		{
+			string text = " " + FormatLabel(argument.f) + argument.L + "\n";
+			if(argument.B != null && argument.B.G() > 0)
+			{
+				text = text + " " + FormatLabel("") + " Allowed Values : ";
+				for(int i = 0; i < argument.B.G(); i++)
+				{
+					if(i != 0)
+					{
+						text += ", ";
+					}
+					text += (string)argument.B.V(i);
+				}
+				text += "\n";
+			}
+			if(argument.J != null)
+			{
+				text = text + " " + FormatLabel("") + " Default : " + argument.J + "\n";
+			}
+			return text;
+		}
+
+		private string FormatLabel(string label)
+		{
+			string format = "{0,-20}";
+			return string.Format(format, label) + " : ";
+		}
+
+		public string GetDefaultPrefix()
+		{
+			return DefaultPrefix;
+		}
+
+		public string GetDescription()
+		{
+			return Description;
+		}
+
+		public Item BuildInfoItem(Item input, ExecutionContext context)
+		{
+			Item meta = context.GetMeta();
+			Item postData = context.EnsureItem("_postdata");
+			postData.f(true);
+			Item pathInfo = new Item("pathinfo_item");
+			bool hasPath = Helpers.aC(meta.yO("odata:path", false), pathInfo);
+			if(hasPath)
+			{
+				Helpers.N("FormatAsEntry", context.Options);
+			}
+			bool isJson = false;
+			string post = meta.yO("odata:postdata", false);
+			if(post == null)
+			{
+				post = meta.yO("atom:postdata", false);
+			}
+			if(post == null)
+			{
+				post = meta.yO("json:postdata", false);
+				isJson = post != null;
+			}
+			if(post != null)
+			{
+				Helpers.S(context, postData, post, isJson);
+				Helpers.hp(postData);
+				Helpers.N("FormatAsEntry", context.Options);
+			}
+			Item info = new Item("info_item");
+			ItemList keyNames = new ItemList();
+			for(int i = 0; i < Attributes.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				KnownAttribute attribute = Helpers.hV(argument.f.Replace(" ", ""));
+				if(attribute == null)
+				{
+					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
+				}
+				if(argument.ble)
+				{
+					keyNames.Add(attribute.u);
+				}
+				if(!attribute.bls && !attribute.t)
+				{
+					string value = postData.yO(Helpers.X(argument.K) ? argument.f : argument.K, false);
+					if(value == null)
+					{
+						value = postData.yO(attribute.u, false);
+					}
+					if(value == null)
+					{
+						value = postData.yO(attribute.w, false);
+					}
+					if(pathInfo.h(attribute.u) != null)
+					{
+						meta.eI("odatapath:" + attribute.u, pathInfo.h(attribute.u));
+					}
+					int count = input.yk(attribute.u, true);
+					if(count > 1)
+					{
+						throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects a single value for the attribute '" + argument.f + "'. More than one value was provided.");
+					}
+					if(value == null)
+					{
+						value = input.h(attribute.u);
+					}
+					if(value == null)
+					{
+						value = input.h(attribute.w);
+					}
+					if(value != null)
+					{
+						if(argument.B != null && argument.B.G() > 0)
+						{
+							string allowed = "";
+							int index = 0;
+							for(; index < argument.B.G(); index++)
+							{
+								if(index != 0)
+								{
+									allowed += ", ";
+								}
+								allowed += (string)argument.B.V(index);
+								if(value.Equals((string)argument.B.V(index)))
+								{
+									break;
+								}
+							}
+							if(index == argument.B.G())
+							{
+								throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
+							}
+						}
+						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+						{
+							if(!IsSafeValue(value))
+							{
+								throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+							}
+						}
+					}
+					info.eI(attribute.u, value);
+				}
+				else if(attribute.bls)
+				{
+					ItemList list = input.yQ(attribute.w, true);
+					if(list != null)
+					{
+						for(int j = 0; j < list.G(); j++)
+						{
+							string value = (string)list.h(j);
+							if(argument.B != null && argument.B.G() > 0)
+							{
+								string allowed = "";
+								int index = 0;
+								for(; index < argument.B.G(); index++)
+								{
+									if(index != 0)
+									{
+										allowed += ", ";
+									}
+									allowed += (string)argument.B.V(index);
+									if(value.Equals((string)argument.B.V(index)))
+									{
+										break;
+									}
+								}
+								if(index == argument.B.G())
+								{
+									throw new ConnectorException(serviceName, "The operation " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
+								}
+							}
+							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+							{
+								if(!IsSafeValue(value))
+								{
+									throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								}
+							}
+						}
+					}
+					info.eI(attribute.w, list);
+				}
+				else
+				{
+					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
+				}
+			}
+			if(keyNames.G() == 1 && info.h((string)keyNames.V(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
+			{
+				meta.eI("odatapath:" + keyNames.V(0), pathInfo.yO("_defaultVALUE", false));
+			}
+			ProcessInputs(context, info, input, null);
+			if(context.IsScope(8))
+			{
+				string nextKey = "rows@next";
+				string next = input.yO(nextKey, true);
+				if(next != null && info.yO(nextKey, false) == null)
+				{
+					info.eI(nextKey, next);
+				}
+				string iteratorKey = "iterator@key";
+				string iterator = input.yO(iteratorKey, true);
+				if(iterator != null && info.yO(iteratorKey, false) == null)
+				{
+					info.eI(iteratorKey, iterator);
+				}
+			}
+			meta.eI("_opname", GetOperationName());
+			if(Title.Length > 0)
+			{
+				meta.eb("rss:title", Title);
+			}
+			else
+			{
+				meta.eb("rss:title", GetOperationName());
+			}
+			meta.eb("rss:description", Description);
+			if(meta.i("rss:link") == 0)
+			{
+				if(Link.Length > 0)
+				{
+					meta.eb("rss:link", Link);
+				}
+				else
+				{
+					string link = Helpers.i() + "?@html";
+					if(link.Length > 0)
+					{
+						meta.eb("rss:link", link);
+					}
+				}
+			}
+			return info;
+		}
+
+		private void ProcessInputs(ExecutionContext context, Item target, Item input, string resolverSource)
+		{
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				string attributeName = argument.f.Replace(" ", "");
+				KnownAttribute attribute = Helpers.hV(attributeName);
+				if(attribute == null)
+				{
+					throw ExceptionFactory.Y(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.f });
+				}
+				if(!attribute.bls && !attribute.t)
+				{
+					bool found = false;
+					string value = null;
+					int count = input.yk(attribute.w, true);
+					if(count == 1)
+					{
+						found = true;
+						value = input.h(attribute.w);
+						if(argument.B != null && argument.B.G() > 0)
+						{
+							string allowed = "";
+							int index = 0;
+							for(; index < argument.B.G(); index++)
+							{
+								if(index != 0)
+								{
+									allowed += ", ";
+								}
+								allowed += (string)argument.B.V(index);
+								if(value.Equals((string)argument.B.V(index)))
+								{
+									break;
+								}
+							}
+							if(index == argument.B.G())
+							{
+								throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+							}
+						}
+						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+						{
+							if(!IsSafeValue(value))
+							{
+								throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+							}
+						}
+					}
+					else if(count > 1)
+					{
+						throw ExceptionFactory.Y(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.f });
+					}
+					if(!found && !Helpers.X(argument.t))
+					{
+						string resolved = null;
+						if(resolverSource != null)
+						{
+							ValueResolver resolver = new ValueResolver(resolverSource);
+							resolved = resolver.Y(argument.t);
+						}
+						if(resolved != null)
+						{
+							value = resolved;
+							found = true;
+						}
+					}
+					if(!found && argument.J != null)
+					{
+						value = argument.J;
+						found = true;
+					}
+					if(argument.j && !found)
+					{
+						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+					}
+					if(found)
+					{
+						target.eI(attribute.w, value);
+					}
+				}
+				else if(attribute.bls)
+				{
+					ItemList list = input.yQ(attribute.w, true);
+					if(argument.j && (list == null || list.G() == 0))
+					{
+						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+					}
+					if(list != null)
+					{
+						for(int j = 0; j < list.G(); j++)
+						{
+							string value = (string)list.h(j);
+							if(argument.B != null && argument.B.G() > 0)
+							{
+								string allowed = "";
+								int index = 0;
+								for(; index < argument.B.G(); index++)
+								{
+									if(index != 0)
+									{
+										allowed += ", ";
+									}
+									allowed += (string)argument.B.V(index);
+									if(value.Equals((string)argument.B.V(index)))
+									{
+										break;
+									}
+								}
+								if(index == argument.B.G())
+								{
+									throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+								}
+							}
+							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+							{
+								if(!IsSafeValue(value))
+								{
+									throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								}
+							}
+						}
+					}
+					target.eI(attribute.w, list);
+				}
+				else
+				{
+					ItemList matches = input.yZ(argument.f, true);
+					if(argument.j && matches.G() == 0)
+					{
+						throw ExceptionFactory.Y(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
+					}
+					for(int j = 0; j < matches.G(); j++)
+					{
+						string name = (string)matches.V(j);
+						ItemList list = input.yQ(name, true);
+						if(list != null)
+						{
+							for(int k = 0; k < list.G(); k++)
+							{
+								string value = (string)list.h(k);
+								if(argument.B != null && argument.B.G() > 0)
+								{
+									string allowed = "";
+									int index = 0;
+									for(; index < argument.B.G(); index++)
+									{
+										allowed = allowed + (string)argument.B.V(index) + "\n";
+										if(value.Equals((string)argument.B.V(index)))
+										{
+											break;
+										}
+									}
+									if(index == argument.B.G())
+									{
+										throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+									}
+								}
+								if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+								{
+									if(!IsSafeValue(value))
+									{
+										throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { name, GetOperationName() });
+									}
+								}
+							}
+						}
+						target.eI(name, list);
+					}
+				}
+			}
+		}
+
+		public Item BuildSummary(Item input, ExecutionContext context)
+		{
+			Item output = context.GetOutputItem();
+			Item meta = context.GetMeta();
+			string resolverSource = context.Options.Q;
+			Item info = new Item("info_item");
+			ProcessInputs(context, info, input, resolverSource);
+			meta.eI("_opname", GetOperationName());
+			if(Title.Length > 0)
+			{
+				meta.eb("rss:title", Title);
+			}
+			else
+			{
+				meta.eb("rss:title", GetOperationName());
+			}
+			meta.eb("rss:description", Description);
+			if(meta.i("rss:link") == 0)
+			{
+				if(Link.Length > 0)
+				{
+					meta.eb("rss:link", Link);
+				}
+				else
+				{
+					string link = Helpers.i() + "?@html";
+					if(link.Length > 0)
+					{
+						meta.eb("rss:link", link);
+					}
+				}
+			}
+			if(meta.i("rss:treatas") == 0 && TreatAs != null)
+			{
+				meta.eb("rss:treatas", TreatAs);
+			}
+			for(int i = NamespacePrefixes.G() - 1; i >= 0 && i < NamespacePrefixes.G(); i--)
+			{
+				string prefix = (string)NamespacePrefixes.V(i);
+				string uri = (string)NamespaceUris.V(i);
+				output.et(prefix, uri);
+				if(i == 0)
+				{
+					output.C(prefix);
+					DefaultPrefix = prefix;
+				}
+			}
+			return info;
+		}
+
+		public void WriteInfoElements(Item target)
+		{
+			target.eI("info:operation", Name);
+			target.eI("info:operation@title", Title);
+			target.eI("info:operation@description", Description);
+			target.eI("info:operation@methods", Methods);
+			if(Attributes.G() == 0)
+			{
+				ItemList prefixes = new ItemList();
+				ItemList uris = new ItemList();
+				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				{
+					string prefix = (string)NamespacePrefixes.V(i);
+					string uri = (string)NamespaceUris.V(i);
+					prefixes.Add(prefix);
+					uris.Add(uri);
+				}
+				target.eI("info:prefix", prefixes);
+				target.eI("info:prefix@ns", uris);
+				ItemList names = new ItemList();
+				ItemList descriptions = new ItemList();
+				ItemList defaults = new ItemList();
+				ItemList sources = new ItemList();
+				ItemList styles = new ItemList();
+				ItemList groups = new ItemList();
+				ItemList types = new ItemList();
+				ItemList others = new ItemList();
+				ItemList aliases = new ItemList();
+				ItemList keys = new ItemList();
+				ItemList required = new ItemList();
+				ItemList nullDefaults = new ItemList();
+				for(int i = 0; i < Inputs.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					names.Add(argument.f);
+					descriptions.Add(argument.L);
+					if(argument.J == null)
+					{
+						defaults.Add("");
+						nullDefaults.Add("true");
+					}
+					else
+					{
+						defaults.Add(argument.J);
+						nullDefaults.Add("false");
+					}
+					sources.Add(argument.t);
+					styles.Add(argument.V);
+					groups.Add(argument.H);
+					types.Add(argument.A);
+					others.Add(argument.q);
+					aliases.Add(argument.K);
+					keys.Add(argument.ble ? "true" : "false");
+					required.Add(argument.j.ToString());
+				}
+				target.eI("info:input@name", names);
+				target.eI("info:input@description", descriptions);
+				target.eI("info:input@default", defaults);
+				target.eI("info:input@nulldefault", nullDefaults);
+				target.eI("info:input@source", sources);
+				target.eI("info:input@style", styles);
+				target.eI("info:input@group", groups);
+				target.eI("info:input@ds:type", types);
+				target.eI("info:input@other", others);
+				target.eI("info:input@alias", aliases);
+				target.eI("info:input@key", keys);
+				target.eI("info:input@required", required);
+				ItemList outputNames = new ItemList();
+				ItemList outputTypes = new ItemList();
+				ItemList outputDescriptions = new ItemList();
+				ItemList outputOthers = new ItemList();
+				ItemList outputAliases = new ItemList();
+				for(int i = 0; i < Outputs.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					outputNames.Add(argument.f);
+					outputDescriptions.Add(argument.L);
+					outputTypes.Add(argument.A);
+					outputOthers.Add(argument.q);
+					outputAliases.Add(argument.K);
+				}
+				target.eI("info:output", outputNames);
+				target.eI("info:output@description", outputDescriptions);
+				target.eI("info:output@datatype", outputTypes);
+				target.eI("info:output@other", outputOthers);
+				target.eI("info:output@alias", outputAliases);
+			}
+			else
+			{
+				ItemList names = new ItemList();
+				ItemList descriptions = new ItemList();
+				ItemList styles = new ItemList();
+				ItemList types = new ItemList();
+				ItemList others = new ItemList();
+				ItemList aliases = new ItemList();
+				ItemList keys = new ItemList();
+				ItemList readOnly = new ItemList();
+				for(int i = 0; i < Attributes.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					names.Add(argument.f);
+					descriptions.Add(argument.L);
+					styles.Add(argument.V);
+					types.Add(argument.A);
+					others.Add(argument.q);
+					aliases.Add(argument.K);
+					keys.Add(argument.ble ? "true" : "false");
+					readOnly.Add(argument.blf ? "true" : "false");
+				}
+				target.eI("info:attr@name", names);
+				target.eI("info:attr@description", descriptions);
+				target.eI("info:attr@style", styles);
+				target.eI("info:attr@xs:type", types);
+				target.eI("info:attr@other", others);
+				target.eI("info:attr@alias", aliases);
+				target.eI("info:attr@key", keys);
+				target.eI("info:attr@readonly", readOnly);
+			}
+		}
+
+		public string BuildXmlInfo()
+		{
+			string xml = "<info xmlns:mirorel=\"http://www.connector.example/ns/v2/\" ";
+			xml += "xmlns:xs=\"http://www.w3.org/2001/XMLSchema-instance\" ";
+			xml = xml + "title=\"" + Title + "\"";
+			xml = xml + " methods=\"" + Methods + "\"";
+			xml = xml + " description=\"" + GetDescription() + "\">\n";
+			if(Attributes.G() == 0)
+			{
+				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				{
+					string prefix = (string)NamespacePrefixes.V(i);
+					string uri = (string)NamespaceUris.V(i);
+					xml = xml + "<ns prefix=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
+				}
+				for(int i = 0; i < Inputs.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					xml = xml + "<input name=\"" + argument.f + "\" ";
+					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+					if(!Helpers.X(argument.J))
+					{
+						xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+					}
+					if(!Helpers.X(argument.t))
+					{
+						xml = xml + "source=\"" + argument.t + "\" ";
+					}
+					if(!Helpers.X(argument.V))
+					{
+						xml = xml + "style=\"" + argument.V + "\" ";
+					}
+					if(!Helpers.X(argument.H))
+					{
+						xml = xml + "group=\"" + argument.H + "\" ";
+					}
+					if(!Helpers.X(argument.A))
+					{
+						xml = xml + "xs:type=\"" + argument.A + "\" ";
+					}
+					if(!Helpers.X(argument.q))
+					{
+						xml = xml + "other=\"" + argument.q + "\" ";
+					}
+					if(!Helpers.X(argument.K))
+					{
+						xml = xml + "alias=\"" + argument.K + "\" ";
+					}
+					if(argument.ble)
+					{
+						xml += "key=\"true\" ";
+					}
+					if(argument.B != null && argument.B.G() > 0)
+					{
+						xml += "values=\"";
+						for(int j = 0; j < argument.B.G(); j++)
+						{
+							if(j != 0)
+							{
+								xml += ",";
+							}
+							xml += (string)argument.B.V(j);
+						}
+						xml += "\" ";
+					}
+					xml = xml + "required=\"" + argument.j + "\" ";
+					xml += "/>\n";
+				}
+				for(int i = 0; i < Outputs.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					xml = xml + "<output name=\"" + argument.f + "\" ";
+					if(!Helpers.X(argument.A))
+					{
+						xml = xml + "xs:type=\"" + argument.A + "\" ";
+					}
+					if(!Helpers.X(argument.q))
+					{
+						xml = xml + "other=\"" + argument.q + "\" ";
+					}
+					if(!Helpers.X(argument.K))
+					{
+						xml = xml + "alias=\"" + argument.K + "\" ";
+					}
+					xml = xml + "description=\"" + argument.L + "\"/>\n";
+				}
+			}
+			else
+			{
+				for(int i = 0; i < Attributes.G(); i++)
+				{
+					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
+					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+					if(!Helpers.X(argument.V))
+					{
+						xml = xml + "style=\"" + argument.V + "\" ";
+					}
+					if(!Helpers.X(argument.A))
+					{
+						xml = xml + "xs:type=\"" + argument.A + "\" ";
+					}
+					if(!Helpers.X(argument.O))
+					{
+						xml = xml + "columnsize=\"" + argument.O + "\" ";
+					}
+					if(!Helpers.X(argument.N))
+					{
+						xml = xml + "precision=\"" + argument.N + "\" ";
+					}
+					if(!Helpers.X(argument.q))
+					{
+						xml = xml + "other=\"" + argument.q + "\" ";
+					}
+					if(!Helpers.X(argument.K))
+					{
+						xml = xml + "alias=\"" + argument.K + "\" ";
+					}
+					if(argument.ble)
+					{
+						xml += "key=\"true\" ";
+					}
+					if(argument.B != null && argument.B.G() > 0)
+					{
+						xml += "values=\"";
+						for(int j = 0; j < argument.B.G(); j++)
+						{
+							if(j != 0)
+							{
+								xml += ",";
+							}
+							xml += Helpers.o((string)argument.B.V(j));
+						}
+						xml += "\" ";
+					}
+					xml += "/>\n";
+				}
+			}
+			xml += "</info>";
+			return xml;
+		}
+
+		public string BuildJsonInfo()
+		{
+			string json = "{\"name\":\"" + JsonEscaper.X(Title) + "\",";
+			json = json + "\"description\":\"" + JsonEscaper.X(GetDescription()) + "\",";
+			json += "\"methods\":[";
+			string[] methods = ByteEncoder.G(Methods, ",", true, false);
+			for(int i = 0; i < methods.Length; i++)
+			{
+				if(i > 0)
+				{
+					json += ",";
+				}
+				json = json + "\"" + JsonEscaper.X(methods[i]) + "\"";
+			}
+			json += "],";
+			json += "\"attrs\": [";
+			for(int i = 0; i < Attributes.G(); i++)
+			{
+				if(i > 0)
+				{
+					json += ",";
+				}
+				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
+				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
+				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				if(argument.B != null && argument.B.G() > 0)
+				{
+					json += ",\"values\": [";
+					for(int j = 0; j < argument.B.G(); j++)
+					{
+						if(j != 0)
+						{
+							json += ",";
+						}
+						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+					}
+					json += "]";
+				}
+				json += "}";
+			}
+			json += "],";
+			json += "\"inputs\": [";
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				if(i > 0)
+				{
+					json += ",";
+				}
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
+				json = json + ",\"default\":\"" + JsonEscaper.X(argument.J) + "\"";
+				json = json + ",\"source\":\"" + JsonEscaper.X(argument.t) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
+				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
+				json = json + ",\"required\":\"" + (argument.j ? "true" : "false") + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				if(argument.B != null && argument.B.G() > 0)
+				{
+					json += ",\"values\": [";
+					for(int j = 0; j < argument.B.G(); j++)
+					{
+						if(j != 0)
+						{
+							json += ",";
+						}
+						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+					}
+					json += "]";
+				}
+				json += "}";
+			}
+			json += "],";
+			json += "\"outputs\": [";
+			for(int i = 0; i < Outputs.G(); i++)
+			{
+				if(i > 0)
+				{
+					json += ",";
+				}
+				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				json += "}";
+			}
+			json += "]";
+			json += "}";
+			return json;
+		}
+
+		public string BuildCompactXml()
+		{
+			string xml = "<" + DirectiveDescriptor.o(serviceName, "info") + " ";
+			if(!Helpers.X(Title))
+			{
+				xml = xml + "title=\"" + Title + "\" ";
+			}
+			if(!Helpers.X(Description))
+			{
+				xml = xml + "description=\"" + Description + "\" ";
+			}
+			if(!Helpers.X(Url))
+			{
+				xml = xml + "url=\"" + Url + "\" ";
+			}
+			if(!Helpers.X(Style))
+			{
+				xml = xml + "style=\"" + Style + "\" ";
+			}
+			if(!Helpers.X(Link))
+			{
+				xml = xml + "link=\"" + Link + "\" ";
+			}
+			if(Strict)
+			{
+				xml += "strict=\"true\" ";
+			}
+			if(!Helpers.X(TreatAs))
+			{
+				xml = xml + "treatas=\"" + TreatAs + "\" ";
+			}
+			if(!Helpers.X(Keywords))
+			{
+				xml = xml + "keywords=\"" + Keywords + "\" ";
+			}
+			if(!Helpers.X(Properties))
+			{
+				xml = xml + "properties=\"" + Properties + "\" ";
+			}
+			if(!Helpers.X(Connection))
+			{
+				xml = xml + "connection=\"" + Connection + "\" ";
+			}
+			if(!Helpers.X(RestrictUser))
+			{
+				xml = xml + "restrictuser=\"" + RestrictUser + "\" ";
+			}
+			if(!Helpers.X(RestrictRole))
+			{
+				xml = xml + "restrictrole=\"" + RestrictRole + "\" ";
+			}
+			if(Validate != -1)
+			{
+				xml = xml + "validate=\"" + ((Validate == 1) ? "true" : "false") + "\" ";
+			}
+			xml += ">\n";
+			for(int i = 0; i < NamespacePrefixes.G(); i++)
+			{
+				string prefix = (string)NamespacePrefixes.V(i);
+				string uri = (string)NamespaceUris.V(i);
+				xml = xml + "<ns pref=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
+			}
+			for(int i = 0; i < Inputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				xml = xml + "<input name=\"" + argument.f + "\" ";
+				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+				if(argument.J != null)
+				{
+					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+				}
+				if(!Helpers.X(argument.t))
+				{
+					xml = xml + "source=\"" + argument.t + "\" ";
+				}
+				if(!Helpers.X(argument.V))
+				{
+					xml = xml + "style=\"" + argument.V + "\" ";
+				}
+				if(!Helpers.X(argument.H))
+				{
+					xml = xml + "group=\"" + argument.H + "\" ";
+				}
+				if(!Helpers.X(argument.A))
+				{
+					xml = xml + "xs:type=\"" + argument.A + "\" ";
+				}
+				if(!Helpers.X(argument.q))
+				{
+					xml = xml + "other=\"" + argument.q + "\" ";
+				}
+				if(!Helpers.X(argument.K))
+				{
+					xml = xml + "alias=\"" + argument.K + "\" ";
+				}
+				if(!Helpers.X(argument.G))
+				{
+					xml = xml + "properties=\"" + argument.G + "\" ";
+				}
+				if(argument.ble)
+				{
+					xml += "key=\"true\" ";
+				}
+				if(argument.U != -1)
+				{
+					xml = xml + "validate=\"" + ((argument.U == 1) ? "true" : "false") + "\" ";
+				}
+				if(argument.B != null && argument.B.G() > 0)
+				{
+					xml += "values=\"";
+					for(int j = 0; j < argument.B.G(); j++)
+					{
+						if(j != 0)
+						{
+							xml += ",";
+						}
+						xml += (string)argument.B.V(j);
+					}
+					xml += "\" ";
+				}
+				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
+				xml += "/>\n";
+			}
+			for(int i = 0; i < Attributes.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
+				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+				if(!Helpers.X(argument.V))
+				{
+					xml = xml + "style=\"" + argument.V + "\" ";
+				}
+				if(!Helpers.X(argument.A))
+				{
+					xml = xml + "xs:type=\"" + argument.A + "\" ";
+				}
+				if(!Helpers.X(argument.q))
+				{
+					xml = xml + "other=\"" + argument.q + "\" ";
+				}
+				if(!Helpers.X(argument.K))
+				{
+					xml = xml + "alias=\"" + argument.K + "\" ";
+				}
+				if(!Helpers.X(argument.G))
+				{
+					xml = xml + "properties=\"" + argument.G + "\" ";
+				}
+				if(!Helpers.X(argument.O))
+				{
+					xml = xml + "columnsize=\"" + argument.O + "\" ";
+				}
+				if(!Helpers.X(argument.S))
+				{
+					xml = xml + "scale=\"" + argument.S + "\" ";
+				}
+				if(!Helpers.X(argument.N))
+				{
+					xml = xml + "precision=\"" + argument.N + "\" ";
+				}
+				if(!Helpers.X(argument.y))
+				{
+					xml = xml + "reference=\"" + argument.y + "\" ";
+				}
+				if(!Helpers.X(argument.J))
+				{
+					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+				}
+				if(argument.ble)
+				{
+					xml += "key=\"true\" ";
+				}
+				if(argument.blf)
+				{
+					xml += "readonly=\"true\" ";
+				}
+				if(argument.B != null && argument.B.G() > 0)
+				{
+					xml += "values=\"";
+					for(int j = 0; j < argument.B.G(); j++)
+					{
+						if(j != 0)
+						{
+							xml += ",";
+						}
+						xml += Helpers.o((string)argument.B.V(j));
+					}
+					xml += "\" ";
+				}
+				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
+				xml += "/>\n";
+			}
+			for(int i = 0; i < Outputs.G(); i++)
+			{
+				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				xml = xml + "<output name=\"" + argument.f + "\" ";
+				if(!Helpers.X(argument.A))
+				{
+					xml = xml + "xs:type=\"" + argument.A + "\" ";
+				}
+				if(!Helpers.X(argument.H))
+				{
+					xml = xml + "group=\"" + argument.H + "\" ";
+				}
+				if(!Helpers.X(argument.O))
+				{
+					xml = xml + "columnsize=\"" + argument.O + "\" ";
+				}
+				if(!Helpers.X(argument.N))
+				{
+					xml = xml + "precision=\"" + argument.N + "\" ";
+				}
+				if(!Helpers.X(argument.q))
+				{
+					xml = xml + "other=\"" + argument.q + "\" ";
+				}
+				if(!Helpers.X(argument.K))
+				{
+					xml = xml + "alias=\"" + argument.K + "\" ";
+				}
+				xml = xml + "description=\"" + argument.L + "\"/>\n";
+			}
+			xml = xml + "</" + DirectiveDescriptor.o(serviceName, "info") + ">";
+			return xml;
+		}
+
+		private IndexTable<string, string> ParseCompileOptions(string options)
+		{
+			if(Helpers.X(options))
+			{
+				return null;
+			}
+			IndexTable<string, string> result = new IndexTable<string, string>();
+			string[] parts = StringHelper2.E(options, ";");
+			foreach(string part in parts)
+			{
+				if(Helpers.X(part))
+				{
+					continue;
+				}
+				string value = "";
+				int equals = part.IndexOf('=');
+				if(equals > -1)
+				{
+					string key = StringHelper2.N(part, 0, equals).Trim();
+					if(equals + 1 < part.Length)
+					{
+						value = StringHelper2.S(part, equals + 1).Trim();
+					}
+					result.V(key.ToLower(), value);
+				}
+			}
+			return result;
+		}
+
+		public string GetCompileOption(string name)
+		{
+			if(compileOptions == null || Helpers.X(name) || !compileOptions.ContainsKey(name.ToLower()))
+			{
+				return null;
+			}
+			return compileOptions.M(name.ToLower());
+		}
+
+		public string GetCompileOptionOrDefault(string name, string defaultValue)
+		{
+			string value = GetCompileOption(name);
+			return (value == null) ? defaultValue : value;
+		}
+
+		public void SetMethods(string methods)
+		{
+			if(methods != null && !methods.Equals(""))
+			{
+				Methods = methods;
+			}
+		}
+
+		public string GetMethods()
+		{
+			return Methods;
+		}
+
+		public string GetServiceName()
+		{
+			return serviceName;
+		}
+
+		private static bool IsSafeValue(string value)
+		{
+			if(value == null || value.Length < 7)
+			{
+				return true;
+			}
+			value = Helpers.h(value);
+			return !value.Contains("<script") && !value.Contains("<iframe");
+		}
+
+		public static int ModeFull = 0;
+
+		public static int ModeNoInputs = 1;
+
+		public static int ModeSummary = 1;
+
+		public static int ModeNoNamespaces = 3;
+
+		public static int ModeNoOutputs = 2;
+
+		private static string[] NoInfoMessages = new string[]
+		{
+			"This service does not define any meta-information (see the keyword mirorel:info in MIRORELScript guide).",
+			"Please encourage the administrator of this service to describe the API of this service.",
+			"Simple meta-information not only clarifies the usage but also facilitates calling the service using software tools."
+		};
+
+		internal static DirectiveDescriptor InfoCheck = new DirectiveDescriptor("info_check", "mirorel:info_check", "api:info_check", "arc:info_check", new string[0]);
+
+		internal string NameFilter = "*";
+
+		internal ItemList Inputs = null;
+
+		internal ItemList Outputs = null;
+
+		public ItemList Attributes = null;
+
+		internal ItemList NamespacePrefixes = null;
+
+		internal ItemList NamespaceUris = null;
+
+		public string Title = "";
+
+		internal string Link = "";
+
+		internal string Name = "";
+
+		internal string Keywords = "";
+
+		internal string DefaultPrefix = "";
+
+		public string Description = "";
+
+		internal string Style = "";
+
+		internal string TreatAs = null;
+
+		internal string Url = null;
+
+		internal string Methods = "";
+
+		internal string Properties = "";
+
+		internal int Format = 0;
+
+		internal bool Strict = false;
+
+		internal int Validate = -1;
+
+		internal bool ValidateDefault = false;
+
+		public string Connection = "";
+
+		public string RestrictUser = "";
+
+		public string RestrictRole = "";
+
+		public ItemBag OtherInfo = new ItemBag();
+
+		public bool DescribesApi = false;
+
+		private InfoParser parser = null;
+
+		private string serviceName = null;
+
+		private IndexTable<string, string> compileOptions;
+	}
+}

@@ -1,0 +1,156 @@
+using System;
+
+namespace Twitter.Connector {
+  #pragma warning disable 109
+
+  /// <summary>
+  /// Command that lists trends for a woeid, first looking up the closest woeid from lat/long when
+  /// none is given.
+  /// </summary>
+  internal class TrendsLookup : TwitterConnectorBase, ICommand, IResumable {
+    private string country = "";
+    private string countryCode = "";
+    private string latitude = "";
+    private string longitude = "";
+    private string woeid = "";
+    /// <summary>
+    /// Selects how ProcessTrendResults handles a row: WHICH_WOEID for the lookup, WHICH_TREND for
+    /// trends.
+    /// </summary>
+    private int which;
+    /// <summary>
+    /// Running count used to number trend ids; it is never reset, so ids keep rising if the
+    /// instance is reused.
+    /// </summary>
+    private int totalNumber = 0;
+
+    private static int WHICH_WOEID = 0;
+    private static int WHICH_TREND = 1;
+
+    public void Execute(IOperationContext axdecoratorDataContext) {
+      this.Connection = axdecoratorDataContext;
+      try {
+        this.GetTrends(this.Connection.Wu());
+      }
+      catch (Exception ex) {
+                throw new ApiException(StringHelper.KL(ex));
+      }
+    }
+
+    private void GetTrends(ExecutionContext2 evdefen) {
+                //Get Authorization
+                this.ConfigureAuthentication();
+                string url = "https://api.twitter.com/1.1/trends/closest.json";
+                ItemBag headers = new ItemBag();
+
+                RequestInfo jsonFactory = new RequestInfo(evdefen);
+                RequestBuilder currentParser = new RequestBuilder(jsonFactory);
+
+                // A caller woeid skips the closest-location lookup and saves a request.
+                if (StringHelper.Ry(this.Connection.WQ("woeid"))) {//short circut if woeid exists
+                  if (!StringHelper.Ry(this.Connection.WQ("latitude"))) {
+                    headers.E("lat", this.Connection.WQ("latitude"));
+                      // Kept so each trend row can echo the location that was searched.
+                      this.latitude = this.Connection.WQ("latitude");
+                  }
+                  if (!StringHelper.Ry(this.Connection.WQ("longitude"))) {
+                    headers.E("long", this.Connection.WQ("longitude"));
+                      this.longitude = this.Connection.WQ("longitude");
+                  }
+                  // Must be set before the lookup query so its rows fill the woeid fields and are
+                  // not emitted as trends.
+                  this.which = WHICH_WOEID;
+                  //Call webClient asking for closest woeid
+                  string response = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
+                  //Get the closest woeid: do not run interval stuff.
+                  RunPagedQuery(response, "/json", currentParser.j(),this);
+                }else
+                {
+                    // With a caller woeid, country and countryCode stay empty in the output.
+                    this.woeid = this.Connection.WQ("woeid");
+                }
+                //else use woeid as provided:Twitter will return an error if
+                //there is no 'Where On Earth' woeid anyway: Thus no Error catching
+                //here: Let WC take care of it.
+                url = "https://api.twitter.com/1.1/trends/place.json";
+                // A fresh bag so the lat/long from the lookup are not sent to the trends call.
+                headers = new ItemBag();
+                headers.E("id", this.woeid);
+                which = WHICH_TREND; //Swap to returning trend values
+                ItemBag namespaces = new ItemBag();
+                // Maps the response's as_of value to the date column read when building ids.
+                namespaces.E("/json/as_of", "date");
+                //Call webClient asking for trend values with the woeid
+                string trendsResponse = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
+                //Get the trend data: run intervaul stuff.
+                RunQuery(trendsResponse, "/json/trends", currentParser.j(),this,namespaces);
+              }
+
+    /// <summary>
+    /// Metadata for trends: latitude/longitude inputs with defaults, an optional woeid, and the
+    /// trend output columns.
+    /// </summary>
+    public String DescribeSchema() {
+      //Create a new TextBuilder to build the metaData
+      TextBuilder returnString = new TextBuilder();
+      returnString.Ft("<mirorel:info desc='Shows the trending topics.'>");
+      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      //PARAMETERS FOR trends
+      returnString.Ft("<input name='latitude' desc='The latitude to look for trends in.' default='40.7142' />");
+      returnString.Ft("<input name='longitude' desc='The longitude to look for trends in.' default='-74.0064' />");
+      returnString.Ft("<input name='woeid' desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.' />");
+      returnString.Ft(TwitterConnectorBase.CommonInputs);
+      returnString.Ft("<output name=id              desc='A unique id of the topic in the format Date | #.'/>");
+      returnString.Ft("<output name=woeid           desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.'/>");
+      returnString.Ft("<output name=date            desc='Date the topic is trending.'/>");
+      returnString.Ft("<output name=country         desc='The country the topic is trending in.'/>");
+      returnString.Ft("<output name=countryCode     desc='The contry code the topic is trending in.'/>");
+      returnString.Ft("<output name=topic           desc='The trending topic.'/>");
+      returnString.Ft("<output name=search_terms    desc='The search terms you would need to search for this trending topic.'/>");
+      returnString.Ft("<output name=events          desc='Any events associated with the topic.'/>");
+      returnString.Ft("<output name=url             desc='A url to the Twitter seach for this topic.'/>");
+      returnString.Ft("<output name=latitude        desc='The latitude where trends are being searched for.'/>");
+      returnString.Ft("<output name=longitude       desc='The longitude where trends are being searched for.'/>");
+      returnString.Ft("<output name=promoted_content  desc='Any promoted content that is associated with the topic.'/>");
+
+      returnString.Ft("</mirorel:info>");
+      string xmlMetaData = returnString.ToString();
+      return xmlMetaData;
+    }
+
+    /// <summary>
+    /// Row callback shared by both requests; which decides whether a row sets the woeid or is
+    /// output as a trend.
+    /// </summary>
+    public void ProcessTrendResults(IOperationContext output)
+        {
+        if (which == WHICH_WOEID)
+        {
+          // Only the first lookup row is used; later rows are ignored once woeid is set.
+          if (StringHelper.Ry(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
+            this.country = output.Wn().LL("country");
+            this.countryCode = output.Wn().LL("countrycode");
+            this.woeid = output.Wn().LL("woeid");
+             }
+        }else if (which == WHICH_TREND)
+        {
+                    totalNumber++;
+                    // Id is the date plus the running count, e.g. "<date> | 3" for the third
+                    // trend.
+                    output.yL("id", output.Wn().LL("date") + " | " + totalNumber);
+                    Connection.yL("search_terms", output.Wn().LL("query"));
+                    Connection.yL("topic", output.Wn().LL("name"));
+                    Connection.yL("country", this.country);
+                    Connection.yL("countryCode", this.countryCode);
+                    Connection.yL("latitude", this.latitude);
+                    Connection.yL("longitude", this.longitude);
+                    Connection.yL("woeid", this.woeid);
+                    output.Ws();
+        }
+    }
+
+    public void HandleResults(IResultSink<ExecutionContext2> response) {
+    } 
+
+  }
+}

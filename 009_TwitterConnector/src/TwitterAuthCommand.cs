@@ -1,0 +1,132 @@
+using EvdeFen.CLR.Communication.XmlClient;
+using EvdeFen.CLR.Entry.ServiceBase;
+using EvdeFen.CLR.ServiceInterface.Entry;
+using EvdeFen.Twitter.Schema;
+using System;
+namespace Twitter.Connector {
+internal class TwitterAuthCommand : ICommand
+{
+    public string Describe() {
+        TextBuilder stringBuilder = new TextBuilder();
+        stringBuilder.Ft("<mirorel:info desc=\'Authenticate to Twitter service. Gets the XAuth Token and Secret key associated with the User and Password provided.\'>");
+        stringBuilder.Ft(TwitterConnectorBase.UserInputs);
+        stringBuilder.Ft(TwitterConnectorBase.PasswordInput);
+        stringBuilder.Ft("<input name=\'callbackurl\' desc=\'The url Twitter should return to after going through the authorization prompt\'/>");
+        stringBuilder.Ft("<input name=\'verifier\' desc=\'The verifier code. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Ft("<input name=\'authtoken\' desc=\'The request token. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Ft("<input name=\'secret_key\' desc=\'The request token secret. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Ft("<input name=\'oauth_client_id\' desc=\'The consumer key for your twitter app.\'/>");
+        stringBuilder.Ft("<input name=\'oauth_client_secret\' desc=\'The consumer secret key for your twitter app.\'/>");
+        stringBuilder.Ft("<input name=\'authmode\' desc=\'Enter either APP or WEB. The mode to get auth request. If you choose the App mode, you do not need specify the verifier, token, secret_key both. It will launch your browser and auth your account. Only available for OAUTH v1.0.\' def=\'APP\'/>");
+        stringBuilder.Ft("<input name=\'use_app_only_authentication\' desc=\'Boolean indicating if you retrieving a token for an Application Only Login.\' default=\'false\'/>");
+        stringBuilder.Ft(TwitterConnectorBase.CommonInputs);
+        stringBuilder.Ft(TwitterConnectorBase.AuthOutputs);
+        stringBuilder.Ft("</mirorel:info>");
+        return stringBuilder.ToString();
+    }
+
+    /// <summary>
+    /// Runs OAuth. App mode opens a local browser callback, Web mode exchanges the given request
+    /// token, and app-only mode fetches a client-credentials bearer token.
+    /// </summary>
+    public void Authenticate(IOperationContext context) {
+        TwitterConnector connector = new TwitterConnector(context);
+        if (!StringHelper.Ry(context.WQ("oauth_client_id")) && !StringHelper.Ry(context.WQ("oauth_client_secret")))
+        {
+            // An empty authmode defaults to Web. The check is case-insensitive because of ToUpper.
+            String strVal = StringHelper.Pn(context.WQ("authmode"), "Web").ToUpper();
+            if (strVal.Equals("APP") || strVal.Equals("WEB"))
+            {
+                connector.SuccessMessage("Twitter Authorization Successful!");
+                connector.FailureMessage("Twitter Authorization Failed!");
+                if (!StringHelper.PL(context.WQ("use_app_only_authentication"), false))
+                {
+                    if (strVal.Equals("APP"))
+                    {
+                        if (!StringHelper.Ry(context.WQ("callbackurl")))
+                        {
+                            connector.Location(context.WQ("callbackurl"));
+                        }
+                        else
+                        {
+                            // Used as the local callback address when no callbackurl is given.
+                            connector.Location("http://localhost:33333/");
+                        }
+
+                        try
+                        {
+                            OAuthFlow.q((OAuthSettings)connector, context, true, 1);
+                        }
+                        catch (ConnectorException)
+                        {
+                            // Error bodies may come back as XML or as JSON, and the first error
+                            // from either one is raised.
+                            if (connector.Status().StartsWith("<?xml"))
+                            {
+                                XmlReader xmlReader = new XmlReader(context);
+                                xmlReader.E(connector.Status(), "/errors");
+                                throw new ConnectorException(xmlReader.U().DH(0).LL("error@code"), xmlReader.U().DH(0).LL("error"));
+                            }
+                            JsonReader jsonReader = new JsonReader(context);
+                            jsonReader.E(connector.Status(), "/errors");
+                            throw new ConnectorException(jsonReader.l().DH(0).LL("code"), jsonReader.l().DH(0).LL("message"));
+                        }
+                    }
+                    else
+                    {
+                        if (StringHelper.Ry(context.WQ("authtoken")))
+                        {
+                            // Web mode without a token requires user and password.
+                            if (StringHelper.Ry(context.WQ("user")) && StringHelper.Ry(context.WQ("password")))
+                            {
+                                throw ErrorMessages.CreateException("Auth", "Either user/password or oauth access token/secret must be specified.", new Object[0]);
+                            }
+
+                        }
+
+                        connector.Callback(context.WQ("authtoken"));
+                        OAuthFlow.q((OAuthSettings)connector, context, true, 0);
+                    }
+                }
+                else
+                {
+                    connector.OAuthVersion("2.0");
+                    connector.ConsumerKey("https://api.twitter.com/oauth2/token");
+                    ItemBag parameters = connector.ExtraParameters();
+                    parameters.E("grant_type", "client_credentials");
+                    connector.ExtraParameters(parameters);
+                    connector.LastError("client");
+                    OAuthFlow.q((OAuthSettings)connector, context, true, 0);
+                }
+
+                // Client-credentials tokens are passed through StringHelper.RW before they are
+                // returned.
+                if (connector.LastError().Equals("client_credentials"))
+                {
+                    context.yL("access_token", StringHelper.RW(connector.Callback()));
+                }
+                else
+                {
+                    context.yL("access_token", connector.Callback());
+                }
+
+                context.yL("secret_key", connector.Source());
+                context.Ws();
+            }
+            else
+            {
+                throw ErrorMessages.CreateException("Auth", "Invalid AuthMode. Set AuthMode to \'Web\' or \'App\'.", new Object[0]);
+            }
+
+        }
+        else
+        {
+            throw ErrorMessages.CreateException("Auth", "The OAuthClientId and OAuthClientSecret connection properties must be specified.", new Object[0]);
+        }
+
+    }
+
+    public TwitterAuthCommand() {
+    }
+}
+}

@@ -1,0 +1,53 @@
+using System;
+using EvdeFen.Sql;
+
+
+namespace Twitter.Connector{
+  /// <summary>
+  /// Checks the configured credentials by making one real call, picked by the auth mode.
+  /// </summary>
+  internal class TwitterConnectionTester : TwitterQueryBase, ICommand, IRowReceiver{
+    public void TestConnection(IOperationContext context){
+      Initialize(context, false);
+      string accessToken = ConnectionHelper.q(this.Connection);
+      string accessTokenSecret =  ConnectionHelper.h(this.Connection);
+      bool useAppOnlyAuth = false;
+      if (!StringHelper.Ry(this.Connection.GetConnectionProperty("useapponlyauthentication"))){
+        useAppOnlyAuth = StringHelper.PL(this.Connection.GetConnectionProperty("useapponlyauthentication"), false);
+      }
+      // User auth needs both token and secret and is tested by reading the home timeline; any
+      // failure is rewrapped with its message.
+      if (!StringHelper.Ry(accessToken) && !StringHelper.Ry(accessTokenSecret) && !useAppOnlyAuth) {
+        try {
+          this.Request.eP("user", ""); 
+          this.Request.eP("password", "");
+          ((ContextWrapper)context).IR((ICommand)new HomeTimelineHandler(), this.Request, (IRowReceiver)this);
+        }
+        catch (System.Exception ex) {
+          throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter: {0}", new object[]{StringHelper.KL(ex)});
+        }
+      } else if(useAppOnlyAuth && !StringHelper.Ry(accessToken)) {
+        this.Request.eP("searchterms", "example");
+        ((ContextWrapper)context).IR((ICommand)new SearchTweetsHandler(), this.Request, (IRowReceiver)this);
+      } else {
+        throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter. Please enter your user credentials to authenticate.", new object[0]);
+      }
+    }
+        
+      public string GetMirorelInfo() {
+        TextBuilder info = new TextBuilder();
+        info.Ft("<mirorel:info                     desc='Tests the connection to Twitter.'>");
+        info.Ft("<input name='*'               desc='No input should be necessary.' />");
+        info.Ft("<output name='*'              desc='No output should be necessary.' />");
+        info.Ft("</mirorel:info>");
+        string result = info.ToString();
+        return result;
+      }
+      /// <summary>
+      /// Rows from the test call are ignored; only success or failure matters.
+      /// </summary>
+      public void ReceiveRow(ExecutionContext2 row){
+
+      }
+    }
+}

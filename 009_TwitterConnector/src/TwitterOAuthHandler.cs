@@ -1,0 +1,77 @@
+using System;
+using System.Xml.Serialization;
+
+using System.Data.Common;
+using EvdeFen.Sql;
+
+
+namespace Twitter.Connector {
+  /// <summary>
+  /// Requests the OAuth tokens from Twitter and stores them on the connection.
+  /// </summary>
+  internal class TwitterOAuthHandler : IRowReceiver {
+    /// <summary>The OAuth token aquired from Twitter.</summary>
+    public string AccessToken = "";
+
+    /// <summary>The OAuth secret key aquired from Twitter.</summary>
+    public string SecretKey = "";
+
+    public string AuthorizationUrl = "";
+
+    public string Expires = "";
+    private ItemList responses = new ItemList();
+
+    public TwitterOAuthHandler() : base() {
+    }
+
+    /// <summary>
+    /// Runs the auth command and stores the returned token, secret and expiry on the connection.
+    /// The response list is cleared afterwards, so the handler can be reused.
+    /// </summary>
+    public void PersistTokens(IOperationContext context, ExecutionContext2 request, string authMode) {
+      ConnectionInfo connection = (ConnectionInfo) context.LR("connection");
+      request.eP("authmode", authMode);
+      request.eP("user", connection.GetConnectionProperty("user"));
+      request.eP("password", connection.GetConnectionProperty("password"));
+
+      // The command calls CollectResponse, so responses is filled when this returns. Only the
+      // first response is read.
+      context.IR(new TwitterAuthCommand(), request, this);
+      if (responses.G() > 0) {
+        Item response = (Item) responses.h(0);
+        if (response.i("access_token") > 0) {
+          AccessToken = response.h("access_token");
+          if (!StringHelper.Ry(AccessToken)) {
+            try {
+              // A failure to store the token is ignored. AccessToken still holds the value.
+              connection.SetConnectionProperty("_persist_oauthaccesstoken", AccessToken);
+            } catch (System.Exception) { }
+          }
+        }
+        if (response.i("secret_key") > 0) {
+          SecretKey = response.h("secret_key");
+          if (!StringHelper.Ry(SecretKey)) {
+            try {
+              connection.SetConnectionProperty("_persist_oauthaccesstokensecret", SecretKey);
+            } catch (System.Exception) { }
+          }
+        }
+        long lifetime = 86400L;
+        // Ticks divided by 600000000 gives minutes. Adding 86400 puts the expiry 86400 minutes
+        // ahead, stored as text.
+        string expires = (lifetime + System.DateTime.Now.Ticks / 600000000L) + "";
+        try {
+          connection.SetConnectionProperty("_persist_expires", expires);
+        } catch (System.Exception) { }
+      }
+      responses.Clear();
+    }
+
+
+    public void CollectResponse(ExecutionContext2 record) {
+      Item item = ((RecordAdapter)(object)record).B();
+      this.responses.Add(item);
+    }
+  }
+
+}

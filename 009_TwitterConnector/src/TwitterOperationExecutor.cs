@@ -1,0 +1,456 @@
+using System;
+using System.Collections.Specialized;
+
+using System.Data;
+using System.Data.Common;
+using EvdeFen.Sql;
+
+
+namespace Twitter.Connector{
+  /// <summary>
+  /// Runs one query for a Twitter-backed table: picks the service operation from the table and
+  /// filters, checks credentials, then either pages a normal result set or drains a live filtered
+  /// stream.
+  /// </summary>
+  internal class TwitterOperationExecutor : TwitterQueryBase, ICommand, IRowReceiver{
+    private int pageSize;
+    private EvdeFen.Sql.ColumnInfo[] columns;
+    protected internal IEventStream stream;
+    private string follow;
+    private string track;
+    private string language;
+    private string locations;
+    private int streamTimeout;
+    private bool isStreaming = false;
+    private bool isHomeTimeline = false;
+    private EvdeFen.Sql.StatementType statementType = EvdeFen.Sql.StatementType.UNKNOWN;
+
+    public void Execute(IOperationContext context){
+      Initialize(context, true);
+      string accessToken = ConnectionHelper.q(Connection);
+      string accessTokenSecret =  ConnectionHelper.h(Connection);
+      bool useAppOnlyAuth = false;
+      if (!StringHelper.Ry(Connection.GetConnectionProperty("useapponlyauthentication"))){
+        useAppOnlyAuth = StringHelper.PL(Connection.GetConnectionProperty("useapponlyauthentication"), false);
+      }
+      string operationName;
+      EvdeFen.Sql.SqlStatement statement;
+      EvdeFen.Sql.SqlTable table;
+      operationName = context.WQ("operationname");
+      // These two operations are how tokens are obtained, so they must run before any token
+      // exists.
+      if (!(operationName.Equals("twitterAuth") || operationName.Equals("twitterGetUserAuthorizationURL"))){
+        // With user auth both token and secret are needed; with app-only auth the token alone is
+        // enough, so an empty secret is allowed there.
+        if ((StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) && !useAppOnlyAuth || StringHelper.Ry(accessToken) && useAppOnlyAuth){
+          throw ErrorMessages.CreateException("Operation", "Authentication is required in all requests to Twitter. Please set the OAuth connection properties.", new object[0]);
+        }
+      }
+      // Only checked when DevEnvironment is set; an empty SearchTerms then fails before any
+      // request is sent.
+      if (!StringHelper.Ry(base.Context.WQ("DevEnvironment"))) {
+        if (StringHelper.Ry(base.Context.WQ("SearchTerms"))) {
+          throw ErrorMessages.CreateException("500", "SearchTerms must be specified.", new object[0]);
+        }
+      }
+      base.SourceRecord = base.Context.WA();
+      // A '*' in pseudocolumns asks for every input to be copied onto the source record.
+      if (!StringHelper.Ry(context.WQ("pseudocolumns")) && context.WQ("pseudocolumns").IndexOf('*') != -1) {
+        ConnectionHelper.C(base.SourceRecord, base.Context);
+      }
+      if (Query.IsStoredProcedure()) {
+        RunStoredProcedure(operationName);
+      }
+      else {
+        statement = Query.GetStatement();
+        table = statement.GetTable();
+        columns = ColumnResolver.k(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
+        // Must follow the column lookup and precede ApplyIdFilters, which writes the returned
+        // operation name as a request key.
+        operationName = ResolveOperation(context, accessToken, accessTokenSecret, operationName);
+                // ResolveOperation sets isStreaming, so this branch depends on it having run
+                // first.
+                if (!this.isStreaming) {
+          statementType = Query.GetStatementType();
+          ApplyIdFilters(operationName);
+          ApplyRowLimit();
+          RunSelect();
+        }
+        else {
+          StartStreaming();
+        }
+      }
+    }
+
+      /// <summary>
+      /// Reads stream settings, then either resumes a stream kept in the state store or opens a new
+      /// one, and pulls up to pageSize rows from it.
+      /// </summary>
+      private void StartStreaming() {
+        streamTimeout = StringHelper.Pm(this.Request.LL("streamtimeout"), 0);
+        this.pageSize = StringHelper.Pm(this.Request.LL("streampagesize"), 50);
+        this.follow = StringHelper.Pn(this.Request.LL("Follow"), (string)null);
+        this.track = StringHelper.Pn(this.Request.LL("Track"), (string)null);
+        this.language = StringHelper.Pn(this.Request.LL("Language"), (string)null);
+        this.locations = StringHelper.Pn(this.Request.LL("Locations"), (string)null);
+        MapColumns(new StringCollection<string>(), new ItemBag());
+        this.Request.eP("timeout", "0");
+        this.Request.eP("streamtype", "public");
+        // A positive timeout forces one row per poll; zero or negative means no timeout and keeps
+        // the configured page size, default 50.
+        if (this.streamTimeout <= 0) {
+          this.streamTimeout = 0;
+        } else {
+          this.Request.eP("streampagesize", "1");
+          pageSize = 1;
+        }
+
+        try {
+          IStateStore store = (IStateStore)base.Context.LR("statestore");
+          StreamHolder holder = (StreamHolder)store.yL("iterator");
+          // An existing stream with no rows@next token means the caller is not asking for the next
+          // page, so nothing is polled.
+          if (holder != null && StringHelper.Ry(Request.LL("rows@next"))) {
+            return;
+          }
+          if (holder != null) {
+            // A stored stream that reports no more rows is left untouched and yields nothing.
+            if (holder.Y.Lt()) {
+              this.stream = holder.Y;
+              PollStream();
+            }
+          }
+          else {
+            // Each filter becomes a pair of numbered parameter:name#/parameter:value# entries,
+            // kept in matching order.
+            SqlOptions.T(true);
+            ItemBag filters = SqlOptions.q(Query.GetStatement(), Parameters, new ColumnSource(columns));
+            Cursor cursor = filters.C();
+            while (cursor.LH()){
+              string name = (string)cursor.Lg();
+              string value = (string)filters.q(name);
+              this.Request.eP("parameter:name#", name);
+              this.Request.eP("parameter:value#", value);
+            }
+
+            int limit = Query.GetSelect().GetLimit();
+            if (limit > 0) {
+              this.Request.eP("limit", limit + "");
+            }
+
+            this.Request.eP("streamtimeout", this.streamTimeout + "");
+            this.Request.eP("usehttpkeepalive", "false");
+            // The new stream is stored under "iterator" so the next page request resumes it
+            // instead of reconnecting.
+            stream = base.Context.yn((ICommand)new FilterStreamOperation(), this.Request);
+            this.stream.LZ(this.streamTimeout);
+            stream.LQ(1);
+
+            holder = new StreamHolder();
+            holder.Y = this.stream;
+            store.IH("iterator", holder);
+            PollStream();
+          }
+        } catch (ConnectorException ex) {
+          // A timeout ends the stream quietly: it is closed and dropped and the rows already
+          // received stand; any other error is rethrown.
+          if (StringHelper.KL(ex).ToLower().Contains("timeout")) {
+            this.stream.Le();
+            this.stream = null;
+          }
+               else {
+               throw ex;
+               }
+        }
+      }
+      /// <summary>
+      /// Maps a table operation to the concrete service call from which inputs are present, and
+      /// fills derived request fields; the first matching input wins.
+      /// </summary>
+      private string ResolveOperation(IOperationContext context, string accessToken, string accessTokenSecret, string operationName) {
+        string result;
+        if (operationName.Equals("twitterStatusStreaming")) {
+          isStreaming = true;
+          // Streaming returns an empty name; the caller takes the streaming path and never uses
+          // it.
+          result = "";
+          return result;
+        } else if (operationName.Equals("twitterStatusHomeTimeline")) {
+          isHomeTimeline = true;
+          if (!StringHelper.Ry(context.WQ("id"))) { // return one status
+            this.OperationName = "twitterStatusShow";
+          } else if (!StringHelper.Ry(context.WQ("user_id")) || !StringHelper.Ry(context.WQ("screen_name"))) {
+            this.OperationName = "twitterStatusUserTimeline";
+          } else if (!StringHelper.Ry(context.WQ("from_user_screen_name"))) {
+            this.Request.eP("screen_name", context.WQ("from_user_screen_name"));
+            this.OperationName = "twitterStatusUserTimeline";
+          } else if (!StringHelper.Ry(context.WQ("from_user_id"))) {
+            this.Request.eP("user_id", context.WQ("from_user_id"));
+            this.OperationName = "twitterStatusUserTimeline";
+          } else if (!StringHelper.Ry(context.WQ("list_id")) || !StringHelper.Ry(context.WQ("slug")) && (!StringHelper.Ry(context.WQ("owner_user_id")) || !StringHelper.Ry(context.WQ("owner_screen_name")))) {
+            this.OperationName = "twitterListStatuses";
+          } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
+            this.OperationName = "twitterSearch";
+          } else if (!StringHelper.Ry(ConnectionHelper.G(Connection))) {
+            this.Request.eP("searchterms", ConnectionHelper.G(Connection));
+            this.OperationName = "twitterSearch";
+          } else if (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) {
+            throw ErrorMessages.CreateException("Operation", "You must specify the SearchTerms, User, or List fields to retrieve Tweets with application-only authentication.", new object[0]);
+          }
+
+        } else if (operationName.Equals("twitterStatusUpdate")) {
+          if (!StringHelper.Ry(context.WQ("id"))) {
+            this.OperationName = "twitterStatusRetweet";
+          } else if (!StringHelper.Ry(context.WQ("retweetid"))) {
+            this.Request.eP("id", context.WQ("retweetid"));
+            this.OperationName = "twitterStatusRetweet";
+          }
+        } else if (operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList")) {
+          if (!StringHelper.Ry(context.WQ("id"))) {
+            this.OperationName = "twitterDirectMessageGet";
+          }
+        } else if (operationName.Equals("twitterStatusRetweetsOfMe")) {
+          if (!StringHelper.Ry(context.WQ("id"))) {
+            this.OperationName = "twitterStatusRetweetsId";
+          }
+
+        } else if (operationName.Equals("twitterUserLookup")) {
+          // With no user, id or search given, a fixed screen name is looked up so the query still
+          // returns a row.
+          if (StringHelper.Ry(context.WQ("user_id")) && StringHelper.Ry(context.WQ("screen_name")) && StringHelper.Ry(context.WQ("id")) && StringHelper.Ry(context.WQ("searchterms"))) {
+            this.Request.eP("screen_name", "twitter");
+          } else if (!StringHelper.Ry(context.WQ("id"))) {
+            this.Request.eP("user_id", context.WQ("id"));
+          } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
+            OperationName = "twitterUserSearch";
+          } else if (!StringHelper.Ry(ConnectionHelper.G(Connection))) {
+            this.Request.eP("searchterms", ConnectionHelper.G(Connection));
+            this.OperationName = "twitterUserSearch";
+          }
+
+        } else if (operationName.Equals("twitterListAll")){
+            if (!StringHelper.Ry(context.WQ("id")) || !StringHelper.Ry(context.WQ("slug")) && (!StringHelper.Ry(context.WQ("owner_user_id")) || !StringHelper.Ry(context.WQ("owner_screen_name")))) {
+              this.OperationName = "twitterListShow";
+            } else if (!StringHelper.Ry(context.WQ("member_id")) || !StringHelper.Ry(context.WQ("member_screen_name"))) {
+              this.OperationName = "twitterListMemberships";
+            } else if ((StringHelper.Ry(context.WQ("subscriber_id")) || StringHelper.Ry(context.WQ("subscriber_screen_name"))) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret))) {
+              throw ErrorMessages.CreateException("Operation", "You must specify the Subscriber, Member, Owner, or ListId fields to retrieve Lists with application-only authentication.", new object[0]);
+            }
+
+        } else if (operationName.Equals("twitterUserFollowers") || operationName.Equals("twitterUserFollowing") || operationName.Equals("twitterUserFollow")) {
+          if (!StringHelper.Ry(context.WQ("Following_User_Id"))) {
+            this.Request.eP("user_id", context.WQ("Following_User_Id"));
+          } else if (!StringHelper.Ry(context.WQ("Followers_Of_User_Id"))) {
+            this.Request.eP("user_id", context.WQ("Followers_Of_User_Id"));
+          } else if (!StringHelper.Ry(context.WQ("Following_Screen_Name"))) {
+            this.Request.eP("screen_name", context.WQ("Following_Screen_Name"));
+          } else if (!StringHelper.Ry(context.WQ("Followers_Of_Screen_Name"))) {
+            this.Request.eP("screen_name", context.WQ("Followers_Of_Screen_Name"));
+          } else if (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) {
+            throw ErrorMessages.CreateException("Operation", "Either a screen name or user Id must be specified to call this operation with app-only authentication.", new object[0]);
+          }
+
+        } else if (operationName.Equals("twitterUserUnfollow")) {
+          if(!StringHelper.Ry(context.WQ("id"))) {
+            this.Request.eP("user_id", context.WQ("id"));
+          }
+        }
+      
+        // These tables belong to the signed-in user and need both token and secret even if
+        // app-only auth passed earlier.
+        if ((operationName.Equals("twitterStatusMentions") || operationName.Equals("twitterFavoritesGet") || operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList") || operationName.Equals("twitterStatusRetweetsOfMe")) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)))
+        {
+            throw ErrorMessages.CreateException("Operation", "You must use user authentication to interact with this table.", new object[0]);
+        }
+
+        if (operationName.Equals("twitterFavoritesGet")) {
+          if (!StringHelper.Ry(context.WQ("id"))) {
+            // Changes only the returned name, not OperationName as the branches above do.
+            operationName = "twitterStatusShow";
+          }
+        } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.Ry(context.WQ("list_id"))){
+            // List members and subscribers need a list; a fixed list id is used when none is
+            // given.
+            this.Request.eP("list_id", "2031945");
+        }
+
+        result = operationName;
+        return result;
+      }
+
+
+      /// <summary>
+      /// UploadMedia has its own endpoint; any other procedure runs the current OperationName and
+      /// collects rows via ReceiveRow.
+      /// </summary>
+      private void RunStoredProcedure(string procedureName) {
+        if (procedureName.Equals("UploadMedia")) {
+          this.Context.yg((ICommand)new MediaUploadEndpoint(), this.Request);
+        } else {
+          this.Rows.Clear();
+          // Blank user and password keep basic credentials out of the call, leaving OAuth
+          // properties to sign it.
+          this.Request.eP("user", "");
+          this.Request.eP("password", "");
+          ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
+          Execute();
+        }
+      }
+      private void RunSelect() {
+        StringCollection<string> reflectedColumns = new StringCollection<string>();
+        ItemBag columnMap = new ItemBag();
+        ExecutionContext2 record = this.Context.WA();
+        record.eP("query:table", this.Query.GetStatement().GetTableName());
+        // Tags the source record with the table and connection object so the operation can read
+        // them from it.
+        record.eP("sysresults", "TRUE");
+        record.eP("connectionobject", this.Connection.GetConnectionProperty("connectionobject"));
+        MapColumns(reflectedColumns, columnMap);
+        this.Request.eP("aggregateformat", "XML");
+        this.Rows.Clear();
+        this.Request.eP("user", "");
+        this.Request.eP("password", "");
+        this.Request.eP("ispremiumtwitter", this.Connection.GetConnectionProperty("ispremiumtwitter"));
+        ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
+        // Pages through results using the column map and the reflected columns built above.
+        FetchPages(columnMap, reflectedColumns);
+      }
+
+      /// <summary>
+      /// Turns column metadata into request settings: xpath maps, output-name map, reflected
+      /// columns, the metrics list and default inputs.
+      /// </summary>
+      private void MapColumns(StringCollection<string> reflectedColumns, ItemBag columnMap) {
+        TextBuilder metrics = new TextBuilder();
+        for (int index = 0; index < this.columns.Length; index++) {
+          string xpath = this.columns[index].GetExtraInfo("other:relativexpath");
+          if (!StringHelper.Ry(xpath)) {
+            // Aggregate columns go to separate xpath lists so their whole element is returned
+            // instead of one value.
+            if (StringHelper.PL(this.columns[index].GetExtraInfo("other:isaggregate"), false)) {
+              this.Request.eP("aggregatexpaths#", xpath);
+              this.Request.eP("aggregatenames#", this.columns[index].GetColumnName());
+            } else {
+              this.Request.eP("elementmapxpaths#", xpath);
+              this.Request.eP("elementmapnames#", this.columns[index].GetColumnName());
+            }
+            
+          }
+          string outputName = this.columns[index].GetColumnName();
+          if(!StringHelper.Ry(this.columns[index].GetExtraInfo("other:outputname"))){
+            outputName = this.columns[index].GetExtraInfo("other:outputname");
+          }
+          bool isPseudoColumn = StringHelper.PL(this.columns[index].GetExtraInfo("IsPseudoColumn"), false);
+          // Pseudo columns are inputs, not outputs, and columns are left unmapped entirely when
+          // DevEnvironment is set.
+          if (!isPseudoColumn && StringHelper.Ry(this.Context.WQ("DevEnvironment"))) {
+            columnMap.E(outputName.ToLower(), this.columns[index]);
+          }
+          if (!StringHelper.Ry(this.columns[index].GetExtraInfo("other:reflectvalue")) && StringHelper.PL(this.columns[index].GetExtraInfo("other:reflectvalue"), false)) {
+            reflectedColumns.Add(this.columns[index].GetColumnName());
+          }
+          if (StringHelper.PL(this.columns[index].GetExtraInfo("other:metric"), false)) {
+            // Builds a comma list without a leading comma, e.g. columns a and b give "a,b".
+            metrics.Ft(metrics.q() == 0 ? outputName : "," + outputName);
+          }
+          // A column default is applied only when the request has no value under that name
+          // already.
+          if (!StringHelper.Ry(this.columns[index].GetExtraInfo("other:default")) && StringHelper.Ry(this.Request.LL(outputName))) {
+            this.Request.eP(outputName, this.columns[index].GetExtraInfo("other:default"));
+          }
+        }
+        this.Request.eP("metrics", metrics.ToString());
+      }
+
+      /// <summary>
+      /// Without row-limit support the limit is cleared; otherwise, for a SELECT the engine can't
+      /// filter itself, the smaller of the existing limit and the query LIMIT is kept.
+      /// </summary>
+      private void ApplyRowLimit() {
+        if (!this.SqlOptions.f()) {
+          this.RowLimit = 0;
+        } else if (this.Query.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
+          if (!this.Connection.bx("supportenhancedsql", true) || this.Query.GetSelect().GetCriteria() == null) {
+            if (this.RowLimit > 0) {
+              if (this.Query.GetSelect().GetLimit() < this.RowLimit) {
+                this.RowLimit = this.Query.GetSelect().GetLimit();
+              }
+            } else {
+              // A query without LIMIT may set this to zero or below, which the positive check
+              // above treats as no limit.
+              this.RowLimit = this.Query.GetSelect().GetLimit();
+            }
+          }
+        }
+      }
+
+      /// <summary>
+      /// Turns id comparisons in the WHERE clause into min_id/max_id bounds, and also sends the
+      /// value under the given key.
+      /// </summary>
+      private void ApplyIdFilters(string key) {
+        ItemBag filters = this.SqlOptions.q(this.Query.GetStatement(), this.Parameters, new ColumnSource(this.columns));
+        Cursor cursor = filters.C();
+        while (cursor.LH()) {
+          string name = (string)cursor.Lg();
+          string value = (string)filters.q(name);
+          // Filter names look like column[op], e.g. "id[>=]" gives column "id" and comparison
+          // ">=".
+          string column = StringHelper2.N(name, 0, name.IndexOf('['));
+          string comparison = StringHelper2.N(name, name.IndexOf('[') + 1, name.IndexOf(']'));
+          if (column.Equals("id")) {
+            if (comparison.Equals(">") || comparison.Equals(">=")) {
+              this.Request.eP("min_id", value);
+            } else if (comparison.Equals("<") || comparison.Equals("<=")) {
+              this.Request.eP("max_id", value);
+            }
+            this.Request.eP(key, value);
+          }
+        }
+      }
+      public void ReceiveRow(ExecutionContext2 row) {
+        if (this.isHomeTimeline) {
+          if (!StringHelper.Ry(row.LL("retweeted_status_full_text"))) {
+            string fullText = row.LL("full_text");
+            // Keeps the text up to and including the first colon, then appends the untruncated
+            // retweet text; with no colon the prefix is empty.
+            fullText = StringHelper2.N(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.LL("retweeted_status_full_text");
+            row.eP("full_text", fullText);
+          }
+        }
+        // Each row from a write counts as one affected row.
+        if (this.statementType == EvdeFen.Sql.StatementType.INSERT || this.statementType == EvdeFen.Sql.StatementType.UPDATE || this.statementType == EvdeFen.Sql.StatementType.DELETE) {
+          this.Context.yL("@affectedrows", "1");
+          this.Context.Ws();
+        }
+        this.Rows.Add(row);
+      }
+     /// <summary>
+     /// Pulls at most pageSize rows; each carries a fresh rows@next token plus the current filters
+     /// so a later call can resume.
+     /// </summary>
+     public void PollStream() {
+        int count = 0;
+        while (this.stream.Lt() && count < this.pageSize) {
+          count++;
+          this.stream.Ly().eP("rows@next", StringHelper.J() + "|" + StringHelper.J());
+          this.stream.Ly().eP("track", this.track);
+          this.stream.Ly().eP("follow", this.follow);
+          this.stream.Ly().eP("language", this.language);
+          this.stream.Ly().eP("locations", this.locations);
+          this.stream.Lx(this.Context);
+        }
+      }
+      public string GetMirorelInfo() {
+        TextBuilder info = new TextBuilder();
+        info.Ft("<mirorel:info                     desc='Performas a TwitterOps Operation.'>");
+        info.Ft("<input name='operationname'   desc='The name of the TwitterOps operation being performed.' required='true' />");
+        info.Ft("<input name='*'               desc='Inputs may vary for various operations.' />");
+        info.Ft("<output name='id'             desc='Id of the returned entity.' />");
+        info.Ft("<output name='*'              desc='Entities may be returned with many values.' />");
+        info.Ft("</mirorel:info>");
+        string result = info.ToString();
+        return result;
+        }
+    }
+}
