@@ -1,0 +1,95 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Text;
+
+namespace GoogleCalendarProvider {
+	/// <summary>
+	/// The part's list: a List&lt;T&gt; that also answers to the Java-style and short member names its
+	/// callers use.
+	/// </summary>
+	internal class SimpleList<T> : List<T> {
+		public SimpleList() { }
+		public SimpleList(int capacity) : base(capacity) { }
+		public SimpleList(IEnumerable<T> items) : base(items) { }
+		public int size() { return Count; }
+		public T get(int index) { return this[index]; }
+		public void set(int index, T value) { this[index] = value; }
+	}
+
+	/// <summary>
+	/// A list of records (names, rows) collected while a response is read.
+	/// </summary>
+	internal class RecordList<T> : List<T> {
+		public RecordList() { }
+		public int c() { return Count; }
+	}
+
+	/// <summary>
+	/// An untyped list of values, grown or cut with setSize; a row's values are held in one.
+	/// </summary>
+	internal class CallbackList : ArrayList {
+		public CallbackList() { }
+		public int size() { return Count; }
+		public object get(int index) { return this[index]; }
+		public void set(int index, object value) { this[index] = value; }
+		public void setSize(int n) {
+			if (n < Count) RemoveRange(n, Count - n);
+			while (Count < n) Add(null);
+		}
+	}
+
+	/// <summary>
+	/// A typed map that returns the default value, not an exception, for a key it does not hold.
+	/// </summary>
+	internal class KeyedRows<TKey, TValue> : Dictionary<TKey, TValue> {
+		public KeyedRows() { }
+		public KeyedRows(IEqualityComparer<TKey> comparer) : base(comparer) { }
+		public TValue getValue(TKey key) {
+			TValue v;
+			return key != null && TryGetValue(key, out v) ? v : default(TValue);
+		}
+		public void put(TKey key, TValue value) { this[key] = value; }
+		public int size() { return Count; }
+		public void x(TKey key, TValue value) { this[key] = value; }
+		public TValue D(TKey key) { return getValue(key); }
+		public int g() { return Count; }
+		/// <summary>Walks the keys.</summary>
+		public NodeEnumerator L() { return new NodeEnumerator(Keys.GetEnumerator()); }
+	}
+
+	/// <summary>
+	/// Walks a collection: bO moves to the next item and says whether there is one, bi returns it.
+	/// </summary>
+	internal class NodeEnumerator {
+		private readonly IEnumerator inner;
+		public NodeEnumerator(IEnumerator inner) { this.inner = inner; }
+		public bool bO() { return inner.MoveNext(); }
+		public object bi() { return inner.Current; }
+	}
+
+	/// <summary>
+	/// An untyped map (a Hashtable) with the member names its callers use; a missing key reads as
+	/// null.
+	/// </summary>
+	internal class ObjectDictionary : Hashtable {
+		public ObjectDictionary() { }
+		public void put(object key, object value) { this[key] = value; }
+		public object get(object key) { return this[key]; }
+		public int size() { return Count; }
+		public void H(object key, object value) { this[key] = value; }
+	}
+
+	/// <summary>
+	/// The part's string builder.
+	/// </summary>
+	internal class TextBuffer {
+		private readonly StringBuilder sb;
+		public TextBuffer() { sb = new StringBuilder(); }
+		public TextBuffer(string s) { sb = new StringBuilder(s); }
+		public TextBuffer append(object o) { sb.Append(o); return this; }
+		public int length() { return sb.Length; }
+		public void setLength(int n) { sb.Length = n; }
+		public override string ToString() { return sb.ToString(); }
+	}
+}
