@@ -1,4 +1,3 @@
-using ce22104;
 using ceo190K;
 using System;
 using System.Linq;

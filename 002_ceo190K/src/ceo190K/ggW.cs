@@ -1,5 +1,3 @@
-using ce22104;
-using ceI199;
 using ceo190K;
 using System;
 

@@ -1,0 +1,63 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+
+namespace ceo190K {
+	/// <summary>
+	/// The part's list: a List with the short members its callers use (FP reads an entry, f counts).
+	/// </summary>
+	internal class INb<T> : List<T> {
+		public INb() { }
+		public INb(IEnumerable<T> items) : base(items) { }
+		public T FP(int index) { return this[index]; }
+		public int f() { return Count; }
+	}
+
+	/// <summary>
+	/// The part's typed map over a Hashtable (tk puts, E gets, as its callers use them).
+	/// </summary>
+	internal class INq<TKey, TValue> : Hashtable {
+		public TValue E(TKey key) {
+			object value = base[key];
+			return value == null ? default(TValue) : (TValue)value;
+		}
+		public TValue tk(TKey key, TValue value) {
+			object previous = base[key];
+			base[key] = value;
+			return previous == null ? default(TValue) : (TValue)previous;
+		}
+	}
+
+	/// <summary>
+	/// String-keyed map that keeps insertion order and ignores case in its keys: j puts, p gets.
+	/// Mapping lists (xpath to column) and name lookups both use it.
+	/// </summary>
+	internal class IOj : IEnumerable {
+		private readonly OrderedDictionary entries = new OrderedDictionary(StringComparer.OrdinalIgnoreCase);
+
+		public void j(string key, object value) {
+			entries[key] = value;
+		}
+		public object p(string key) {
+			return key == null ? null : entries[key];
+		}
+		public bool ContainsKey(string key) {
+			return key != null && entries.Contains(key);
+		}
+		public void Remove(string key) {
+			entries.Remove(key);
+		}
+		public int Count {
+			get { return entries.Count; }
+		}
+		public string[] Keys() {
+			string[] keys = new string[entries.Count];
+			entries.Keys.CopyTo(keys, 0);
+			return keys;
+		}
+		public IEnumerator GetEnumerator() {
+			return entries.GetEnumerator();
+		}
+	}
+}

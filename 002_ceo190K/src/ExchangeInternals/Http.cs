@@ -1,0 +1,222 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Net;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>
+	/// The settings of one HTTP request, taken from an operation's input item (user, password,
+	/// authscheme, timeout, proxy_*): URL (lM), content type (xi), Accept (u), Authorization (xS),
+	/// connection id (xf), form encoding (xe), and "Name=Value" settings (xT).
+	/// </summary>
+	internal class Ij {
+		internal readonly IrX settings;
+		internal string url = "";
+		internal string contentType = "";
+		internal string accept = "";
+		internal string authorization = null;
+		internal string connectionId = null;
+		internal string formEncoding = "URLENCODED";
+		internal string method = null;
+		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+		internal readonly List<KeyValuePair<string, string>> headers = new List<KeyValuePair<string, string>>();
+
+		public Ij(IrX settings) {
+			this.settings = settings ?? new IrX();
+		}
+		public void lM(string value) { url = value ?? ""; }
+		public void xi(string value) { contentType = value ?? ""; }
+		public void u(string value) { accept = value ?? ""; }
+		public void xS(string value) { authorization = value; }
+		public void xf(string value) { connectionId = value; }
+		public void xe(string value) { formEncoding = value; }
+		public void xd(string value) { method = value; }
+		public void xT(string setting) {
+			int eq = setting.IndexOf('=');
+			if (eq > 0) {
+				config[setting.Substring(0, eq).Trim()] = setting.Substring(eq + 1).Trim().Trim('"');
+			}
+		}
+		public void W(string name, string value) {
+			headers.Add(new KeyValuePair<string, string>(name, value));
+		}
+	}
+
+	/// <summary>
+	/// One HTTP exchange built on Ij: r(body) sets the posted text, Q/D add form fields, y sends it;
+	/// M is the content type of the response, r() releases it.
+	/// </summary>
+	internal class IN {
+		internal readonly Ij settings;
+		internal string body = null;
+		internal readonly List<KeyValuePair<string, object>> form = new List<KeyValuePair<string, object>>();
+		private string responseContentType = "";
+		private int statusCode = 0;
+
+		public IN(Ij settings) {
+			this.settings = settings;
+		}
+		public void r(string value) { body = value; }
+		public void D(string name, string value) { form.Add(new KeyValuePair<string, object>(name, value)); }
+		public void Q(string name, byte[] value) { form.Add(new KeyValuePair<string, object>(name, value)); }
+		public string M() { return responseContentType; }
+		public int StatusCode() { return statusCode; }
+		public void r() {
+			body = null;
+			form.Clear();
+		}
+
+		/// <summary>Sends the request and returns the response text.</summary>
+		public string y() {
+			string method = settings.method;
+			byte[] payload = null;
+			string contentType = settings.contentType;
+			if (body != null) {
+				payload = Encoding.UTF8.GetBytes(body);
+			}
+			else if (form.Count > 0) {
+				StringBuilder encoded = new StringBuilder();
+				foreach (KeyValuePair<string, object> field in form) {
+					if (encoded.Length > 0) {
+						encoded.Append('&');
+					}
+					string value = field.Value as string ?? Convert.ToBase64String((byte[])field.Value);
+					encoded.Append(Uri.EscapeDataString(field.Key)).Append('=').Append(Uri.EscapeDataString(value));
+				}
+				payload = Encoding.UTF8.GetBytes(encoded.ToString());
+				if (AL.fM(contentType)) {
+					contentType = "application/x-www-form-urlencoded";
+				}
+			}
+			if (AL.fM(method)) {
+				method = payload != null ? "POST" : "GET";
+			}
+
+			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(settings.url);
+			request.Method = method;
+			int timeout = AL.tm(settings.settings.nX("timeout"), 60);
+			if (timeout > 0) {
+				request.Timeout = timeout * 1000;
+				request.ReadWriteTimeout = timeout * 1000;
+			}
+			if (!AL.fM(settings.accept)) {
+				request.Accept = settings.accept;
+			}
+			foreach (KeyValuePair<string, string> header in settings.headers) {
+				request.Headers[header.Key] = header.Value;
+			}
+			if (!AL.fM(settings.connectionId)) {
+				request.Headers["X-ConnectionId"] = settings.connectionId;
+			}
+			Authenticate(request);
+			Proxy(request);
+			if (payload != null) {
+				request.ContentType = contentType;
+				request.ContentLength = payload.Length;
+				using (Stream stream = request.GetRequestStream()) {
+					stream.Write(payload, 0, payload.Length);
+				}
+			}
+
+			HttpWebResponse response;
+			try {
+				response = (HttpWebResponse)request.GetResponse();
+			}
+			catch (WebException ex) {
+				response = ex.Response as HttpWebResponse;
+				if (response == null) {
+					throw new Ab(ex);
+				}
+				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
+				string text = Read(response);
+				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
+					return text;
+				}
+				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
+			}
+			return Read(response);
+		}
+
+		private string Read(HttpWebResponse response) {
+			using (response) {
+				statusCode = (int)response.StatusCode;
+				responseContentType = response.ContentType ?? "";
+				using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8)) {
+					return reader.ReadToEnd();
+				}
+			}
+		}
+
+		/// <summary>Applies the authscheme of the settings: BASIC, DIGEST, NTLM, NEGOTIATE, OAUTH or NONE.</summary>
+		private void Authenticate(HttpWebRequest request) {
+			IrX s = settings.settings;
+			string scheme = AL.tN(s.nX("authscheme"), "BASIC").ToUpperInvariant();
+			if (!AL.fM(settings.authorization)) {
+				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
+				return;
+			}
+			string user = s.nX("user");
+			if (scheme == "NONE" || scheme == "OAUTH" || AL.fM(user)) {
+				return;
+			}
+			string password = s.nX("password");
+			if (scheme == "BASIC") {
+				request.Headers[HttpRequestHeader.Authorization] = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + password));
+				return;
+			}
+			string domain = null;
+			int slash = user.IndexOf('\\');
+			if (slash > 0) {
+				domain = user.Substring(0, slash);
+				user = user.Substring(slash + 1);
+			}
+			CredentialCache credentials = new CredentialCache();
+			string authType = scheme == "DIGEST" ? "Digest" : scheme == "NTLM" ? "NTLM" : "Negotiate";
+			credentials.Add(new Uri(settings.url), authType, new NetworkCredential(user, password, domain));
+			request.Credentials = credentials;
+		}
+
+		private void Proxy(HttpWebRequest request) {
+			IrX s = settings.settings;
+			string server = s.nX("proxy_server");
+			if (AL.fM(server)) {
+				return;
+			}
+			WebProxy proxy = new WebProxy(server, AL.tm(s.nX("proxy_port"), 80));
+			if (!AL.fM(s.nX("proxy_user"))) {
+				proxy.Credentials = new NetworkCredential(s.nX("proxy_user"), s.nX("proxy_password"));
+			}
+			request.Proxy = proxy;
+		}
+	}
+
+	/// <summary>Runs an IN request and returns the response text.</summary>
+	internal class Ir {
+		public string m(IN request) {
+			return request.y();
+		}
+	}
+
+	/// <summary>An error with a code, thrown by the operations.</summary>
+	internal class bA : Exception {
+		public readonly string Code;
+		public bA(string code, string message) : base(message) {
+			Code = code;
+		}
+	}
+
+	/// <summary>An operation failure wrapping the error that caused it.</summary>
+	internal class Ab : Exception {
+		public Ab(string message) : base(message) { }
+		public Ab(Exception inner) : base(inner.Message, inner) { }
+	}
+
+	/// <summary>Builds coded errors from a format and its arguments.</summary>
+	internal static class Vz {
+		public static bA j(string code, string format, object[] args) {
+			return new bA(code, string.Format(CultureInfo.InvariantCulture, format, args));
+		}
+	}
+}

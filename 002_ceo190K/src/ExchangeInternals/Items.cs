@@ -1,0 +1,159 @@
+using System;
+using System.Collections.Generic;
+using System.Text.RegularExpressions;
+
+namespace ceo190K {
+	/// <summary>
+	/// One item: ordered name/value attributes, names compared without case. A name ending in '#'
+	/// adds the next indexed value (name#1, name#2, ...).
+	/// </summary>
+	internal class IrX {
+		private readonly List<string> names = new List<string>();
+		private readonly Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+
+		/// <summary>The value of an attribute, or "" when it is not there.</summary>
+		public string nX(string name) {
+			string value;
+			return name != null && values.TryGetValue(name, out value) ? value : "";
+		}
+
+		public bool Has(string name) {
+			return name != null && values.ContainsKey(name);
+		}
+
+		/// <summary>Sets an attribute; a name ending in '#' appends an indexed value.</summary>
+		public void yh(string name, string value) {
+			if (name.EndsWith("#")) {
+				string baseName = name.Substring(0, name.Length - 1);
+				yc(baseName + "#" + (ns(baseName) + 1), value);
+				return;
+			}
+			yc(name, value);
+		}
+
+		/// <summary>Sets an attribute, replacing any value it had.</summary>
+		public void yc(string name, string value) {
+			if (!values.ContainsKey(name)) {
+				names.Add(name);
+			}
+			values[name] = value ?? "";
+		}
+
+		/// <summary>Adds one more indexed value under name.</summary>
+		public void yq(string name, string value) {
+			yh(name + "#", value);
+		}
+
+		/// <summary>The count of indexed values name#1..name#n.</summary>
+		public int ns(string name) {
+			int count = 0;
+			while (values.ContainsKey(name + "#" + (count + 1))) {
+				count++;
+			}
+			return count;
+		}
+
+		public void Remove(string name) {
+			if (values.Remove(name)) {
+				names.RemoveAll(n => string.Equals(n, name, StringComparison.OrdinalIgnoreCase));
+			}
+		}
+
+		/// <summary>All attribute names in the order they were set.</summary>
+		public string[] nO() {
+			return names.ToArray();
+		}
+
+		/// <summary>The attribute names that match a pattern where '*' stands for any text.</summary>
+		public string[] nJ(string pattern) {
+			Regex regex = Wildcard(pattern);
+			List<string> found = new List<string>();
+			foreach (string name in names) {
+				if (regex.IsMatch(name)) {
+					found.Add(name);
+				}
+			}
+			return found.ToArray();
+		}
+
+		internal static Regex Wildcard(string pattern) {
+			return new Regex("^" + Regex.Escape(pattern).Replace("\\*", ".*") + "$", RegexOptions.IgnoreCase);
+		}
+	}
+
+	/// <summary>An operation: R runs it on a context, c describes its inputs and outputs.</summary>
+	internal interface IW {
+		void R(IKd context);
+		string c();
+	}
+
+	/// <summary>Receives each item an operation publishes.</summary>
+	internal interface HV {
+		void Ut(IrX item);
+	}
+
+	/// <summary>
+	/// The context an operation runs in: its input item (nU, ni, Un read it) and the items it
+	/// publishes (Ul sets a value on the current output item, qP publishes it). Published items go
+	/// to the sink given to ci, or are collected for Ug.
+	/// </summary>
+	internal class IKd {
+		private readonly IrX input;
+		private readonly HV sink;
+		private readonly List<IrX> published = new List<IrX>();
+		private IrX current;
+
+		public IKd(IrX input) : this(input, null) { }
+
+		public IKd(IrX input, HV sink) {
+			this.input = input ?? new IrX();
+			this.sink = sink;
+			this.current = new IrH();
+		}
+
+		public string nU(string name) {
+			return input.nX(name);
+		}
+		public int ni(string name) {
+			return input.ns(name);
+		}
+		public string Un(string name, int index) {
+			return input.nX(name + "#" + (index + 1));
+		}
+		public IrX qa() {
+			return input;
+		}
+		public IrX qJ() {
+			return new IrX();
+		}
+		public void Ul(string name, string value) {
+			current.yh(name, value);
+		}
+		public void qP() {
+			IrX item = current;
+			current = new IrH();
+			if (sink != null) {
+				sink.Ut(item);
+			}
+			else {
+				published.Add(item);
+			}
+		}
+		/// <summary>The items published so far when there is no sink.</summary>
+		public IrX[] Published() {
+			return published.ToArray();
+		}
+		public void ci(IW operation, IrX operationInput, HV operationSink) {
+			operation.R(new IKd(operationInput, operationSink));
+		}
+		public IrX[] Ug(IW operation, IrX operationInput) {
+			IKd child = new IKd(operationInput);
+			operation.R(child);
+			return child.Published();
+		}
+	}
+
+	/// <summary>A published item; D gives its response view.</summary>
+	internal class IrH : IrX {
+	}
+}

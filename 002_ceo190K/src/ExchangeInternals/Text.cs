@@ -1,0 +1,144 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>
+	/// The part's string builder: lq appends and returns the builder, T is the length, f reads one char.
+	/// </summary>
+	internal class ItP {
+		private readonly StringBuilder text = new StringBuilder();
+		public ItP() { }
+		public ItP(string value) { text.Append(value); }
+		public ItP lq(object value) { text.Append(value); return this; }
+		public int T() { return text.Length; }
+		public char f(int index) { return text[index]; }
+		public override string ToString() { return text.ToString(); }
+	}
+
+	/// <summary>
+	/// Substring and comparison helpers with Java-style end indexes: V(s, begin, end).
+	/// </summary>
+	internal static class ItW {
+		public static string V(string value, int begin) {
+			return value.Substring(begin);
+		}
+		public static string V(string value, int begin, int end) {
+			return value.Substring(begin, end - begin);
+		}
+		public static string C(ItP value, int begin, int end) {
+			return V(value.ToString(), begin, end);
+		}
+		public static bool I(string a, string b) {
+			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+	}
+
+	/// <summary>
+	/// The part's string, number, file and item helpers, under the short names its callers use.
+	/// </summary>
+	internal static class AL {
+		/// <summary>Set when requests go through the platform's own HTTP client.</summary>
+		internal static bool platformHttpClient = false;
+
+		public static bool fM(string value) {
+			return value == null || value.Length == 0;
+		}
+		public static bool tS(string a, string b) {
+			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+		public static string tN(string value, string defaultValue) {
+			return fM(value) ? defaultValue : value;
+		}
+		public static bool tH(string value, bool defaultValue) {
+			if (fM(value)) {
+				return defaultValue;
+			}
+			value = value.Trim();
+			if (tS(value, "true") || tS(value, "yes") || tS(value, "on") || value == "1") {
+				return true;
+			}
+			if (tS(value, "false") || tS(value, "no") || tS(value, "off") || value == "0") {
+				return false;
+			}
+			return defaultValue;
+		}
+		public static int tm(string value, int defaultValue) {
+			int result;
+			if (!fM(value) && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result)) {
+				return result;
+			}
+			return defaultValue;
+		}
+		public static int Mr(string value) {
+			return int.Parse(value.Trim(), CultureInfo.InvariantCulture);
+		}
+		public static bool QJ(string value) {
+			if (fM(value)) {
+				return false;
+			}
+			foreach (char c in value) {
+				if (!char.IsDigit(c)) {
+					return false;
+				}
+			}
+			return true;
+		}
+		public static string Md(string name) {
+			return name == null ? null : name.ToLowerInvariant();
+		}
+		public static string mb(string format, params object[] args) {
+			return string.Format(CultureInfo.InvariantCulture, format, args);
+		}
+		/// <summary>Splits on one char; with trim set each part is trimmed and empty parts are dropped.</summary>
+		public static string[] OE(string value, bool trim, char separator) {
+			return OR(value, trim, separator.ToString());
+		}
+		public static string[] OR(string value, bool trim, string separator) {
+			if (value == null) {
+				return new string[0];
+			}
+			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
+			if (!trim) {
+				return parts;
+			}
+			List<string> kept = new List<string>();
+			foreach (string part in parts) {
+				string p = part.Trim();
+				if (p.Length > 0) {
+					kept.Add(p);
+				}
+			}
+			return kept.ToArray();
+		}
+		public static string[] mA(string value, string separator) {
+			return OR(value, false, separator);
+		}
+		public static bool Mf(string path) {
+			return File.Exists(path);
+		}
+		public static byte[] fz(string base64) {
+			return Convert.FromBase64String(base64 ?? "");
+		}
+		public static void k(IKd context, byte[] data, string path) {
+			File.WriteAllBytes(path, data);
+		}
+		public static bool x() {
+			return platformHttpClient;
+		}
+		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
+		public static void mz(IKd context, object options) {
+			context.qa().yh("UsePlatformHTTPClient", "true");
+		}
+		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
+		public static void OW(IrX source, IrX target, bool overwrite) {
+			foreach (string name in source.nO()) {
+				if (overwrite || fM(target.nX(name))) {
+					target.yc(name, source.nX(name));
+				}
+			}
+		}
+	}
+}
