@@ -1,0 +1,59 @@
+using System;
+using ceo190K;
+using Xunit;
+
+namespace Exchange.Tests {
+	public class EwsOperationTests {
+		private const string FindItemResponse =
+			"<?xml version=\"1.0\" encoding=\"utf-8\"?>" +
+			"<s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
+			"<m:FindItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">" +
+			"<m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode>" +
+			"<m:RootFolder TotalItemsInView=\"2\" IncludesLastItemInRange=\"true\" IndexedPagingOffset=\"2\"><t:Items>" +
+			"<t:CalendarItem><t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\"/><t:Subject>Weekly review</t:Subject><t:IsRecurring>true</t:IsRecurring></t:CalendarItem>" +
+			"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:IsRecurring>false</t:IsRecurring></t:CalendarItem>" +
+			"</t:Items></m:RootFolder></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse></s:Body></s:Envelope>";
+
+		private static IrX Input(string server) {
+			IrX input = new IrX();
+			input.yh("server", server);
+			input.yh("authscheme", "NONE");
+			input.yh("platform", "Exchange2013");
+			input.yh("foldername", "calendar");
+			input.yh("select", "*");
+			input.yh("fieldname#", "Subject");
+			input.yh("fielduri#", "item:Subject");
+			input.yh("fieldindex#", "");
+			return input;
+		}
+
+		[Fact]
+		public void FindItemSendsTheRestrictionAndReadsEachCalendarItem() {
+			using (LocalEws ews = new LocalEws(request => FindItemResponse)) {
+				IrX input = Input(ews.Url);
+				input.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+				IrX[] rows = new IKd(new IrX()).Ug(new ggA(), input);
+
+				Assert.Contains("<m:FindItem Traversal=\"Shallow\">", ews.LastRequest);
+				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" />", ews.LastRequest);
+				Assert.Contains("<t:FieldURI FieldURI=\"item:Subject\" />", ews.LastRequest);
+				Assert.Contains("<t:DistinguishedFolderId Id=\"calendar\"/>", ews.LastRequest);
+
+				Assert.Equal(3, rows.Length);
+				Assert.Equal("2", rows[0].nX("TotalItemsInView"));
+				Assert.Equal("Weekly review", rows[1].nX("_Items_CalendarItem:Subject"));
+				Assert.Equal("AAA1", rows[1].nX("_Items_CalendarItem:ItemId@Id"));
+				Assert.Equal("Launch", rows[2].nX("_Items_CalendarItem:Subject"));
+			}
+		}
+
+		[Fact]
+		public void FindItemRaisesTheServerResponseCode() {
+			string error = FindItemResponse.Replace("ResponseClass=\"Success\"><m:ResponseCode>NoError", "ResponseClass=\"Error\"><m:MessageText>The folder was not found.</m:MessageText><m:ResponseCode>ErrorFolderNotFound");
+			using (LocalEws ews = new LocalEws(request => error)) {
+				Exception ex = Assert.ThrowsAny<Exception>(() => new IKd(new IrX()).Ug(new ggA(), Input(ews.Url)));
+				Assert.Contains("The folder was not found.", ex.Message);
+			}
+		}
+	}
+}
