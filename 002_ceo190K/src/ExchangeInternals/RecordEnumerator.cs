@@ -1,83 +1,85 @@
 using System;
-namespace ExchangeInternals {
-    internal partial class RecordEnumerator {
+namespace ceo190K {
+    internal partial class bEN {
         private const int RecordSize = 12;
 
-        private int position;
-        private int nextPosition;
-        private readonly string[] values;
-        private bool includeAll;
+        /// <summary>
+        /// The name cell of the current record.
+        /// </summary>
+        public object Current {
+            get { return R[ewz]; }
+        }
 
         public bool MoveNext() {
             if (!FindNext()) {
                 return false;
             }
-            position = nextPosition;
+            ewz = g;
             return true;
         }
 
         public void Reset() {
             // Starting one record before index 0 makes the first FindNext probe index 0.
-            position = -RecordSize;
+            ewz = -RecordSize;
         }
 
         public string Field1() {
             // Each accessor adds its field offset to the start index of the current record.
-            return values[position + 1];
+            return R[ewz + 1];
         }
 
         public string Field2() {
-            return values[position + 2];
+            return R[ewz + 2];
         }
 
         public string Field3() {
-            return values[position + 3];
+            return R[ewz + 3];
         }
 
         public string Field4() {
-            return values[position + 4];
+            return R[ewz + 4];
         }
 
         public string Field5() {
-            return values[position + 5];
+            return R[ewz + 5];
         }
 
         public string Field6() {
-            return values[position + 6];
+            return R[ewz + 6];
         }
 
         public string Field7() {
-            return values[position + 7];
+            return R[ewz + 7];
         }
 
         public string Field8() {
-            return values[position + 8];
+            return R[ewz + 8];
         }
 
         public string Field9() {
-            return values[position + 9];
+            return R[ewz + 9];
         }
 
         public string Field10() {
-            return values[position + 10];
+            return R[ewz + 10];
         }
 
         public string Field11() {
-            return values[position + 11];
+            return R[ewz + 11];
         }
 
         private bool FindNext() {
-            if (values == null) {
+            if (R == null) {
                 return false;
             }
             // Scans from the record after the current one. Only MoveNext changes position, so a
             // failed search leaves the last record readable.
-            for (int offset = RecordSize; position + offset < values.Length; offset += RecordSize) {
-                int index = position + offset;
+            for (int offset = RecordSize; ewz + offset < R.Length; offset += RecordSize) {
+                int index = ewz + offset;
                 // Field 8 holds the flag. The match is ordinal and case-sensitive, so "True" or a
                 // null flag skips the record.
-                if (includeAll || "true".Equals(values[index + 8])) {
-                    nextPosition = index;
+                if (T || "true".Equals(R[index + 8])) {
+                    g = index;
                     return true;
                 }
             }
