@@ -101,7 +101,7 @@ namespace SshTransport
 			}
 		}
 
-		public void Log(int level, string name, string messageTemplate, string[] e)
+		public void Log(int level, string name, string messageTemplate, params string[] e)
 		{
 			string text = SecurityHelpers.iK(messageTemplate, e);
 			Log(level, name, text);

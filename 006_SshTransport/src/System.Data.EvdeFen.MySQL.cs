@@ -304,7 +304,7 @@ namespace SshTransport {
 			}
 		  	else if (dataSink != null) {
 				try {
-					dataSink.Yg(data, 0, this.engine.I());
+					dataSink.TrySendData(data, 0, this.engine.I());
 				} catch (Exception e) {
 	            	if (logger != null) {
 	              		logger.Log(LogLevel.Error, logPrefix, "Error: FireDataIn " + ErrorMessageTranslator.GetExceptionMessage(e));
@@ -572,7 +572,7 @@ namespace SshTransport {
 	            }
 			} else if (dataSink != null) {
 				try {
-					dataSink.Yg(data, 0, data.Length);
+					dataSink.TrySendData(data, 0, data.Length);
 				} catch (Exception ex) {
 	          	    if (this.logger != null) {
 	             	    this.logger.Log(LogLevel.Detailed, logPrefix, "SSHChannelData," + SecurityHelpers.RK(ex));

@@ -1,0 +1,71 @@
+using System;
+using System.Collections.Generic;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// List of the part's objects; n/GetCount give the count, V/GetAt the item at an index.
+	/// </summary>
+	internal class ObjectList<T> : List<T>
+	{
+		public int n() { return Count; }
+		public int GetCount() { return Count; }
+		public T V(int index) { return this[index]; }
+		public T GetAt(int index) { return this[index]; }
+	}
+
+	/// <summary>
+	/// Ordered list used as a queue of packets; U gives the count, Jh the item at an index.
+	/// </summary>
+	internal class PacketQueue<T> : List<T>
+	{
+		public int U() { return Count; }
+		public T Jh(int index) { return this[index]; }
+	}
+
+	/// <summary>
+	/// Growable typed list; T copies it into an array, U gives the count, Jh the item at an index.
+	/// </summary>
+	internal class ParameterCollection<TItem> : List<TItem>
+	{
+		public int U() { return Count; }
+		public TItem Jh(int index) { return this[index]; }
+		public TItem[] T(Type type) { return ToArray(); }
+	}
+
+	/// <summary>
+	/// Untyped list of ints and strings: c/T add, f/K read as int/string, O finds a string, n counts,
+	/// i clears.
+	/// </summary>
+	internal class ValueList : List<object>
+	{
+		public void c(int value) { Add(value); }
+		public void T(string value) { Add(value); }
+		public int f(int index) { return (int)this[index]; }
+		public string K(int index) { return (string)this[index]; }
+		public int O(string value) { return IndexOf(value); }
+		public int n() { return Count; }
+		public void i() { Clear(); }
+	}
+
+	/// <summary>
+	/// Map from key to value; U puts a value, H reads it (default when the key is missing).
+	/// </summary>
+	internal class MultiValueMap<K, V> : Dictionary<K, V>
+	{
+		public void U(K key, V value) { this[key] = value; }
+		public V H(K key)
+		{
+			V value;
+			return (key != null && TryGetValue(key, out value)) ? value : default(V);
+		}
+	}
+
+	/// <summary>
+	/// Case-insensitive set of names handed out while building column metadata.
+	/// </summary>
+	internal class NameMap : Dictionary<string, string>
+	{
+		public NameMap() : base(StringComparer.OrdinalIgnoreCase) { }
+	}
+}

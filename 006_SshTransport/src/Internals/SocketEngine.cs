@@ -1,0 +1,290 @@
+using System;
+using System.IO;
+using System.Net.Security;
+using System.Net.Sockets;
+using System.Security.Cryptography.X509Certificates;
+using System.Threading;
+using EvdeFen.Sql;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// A transport under SocketFacade: a plain TCP connection (TcpConnection2) or an SSH channel
+	/// (SshChannel).
+	/// </summary>
+	internal interface IConnection
+	{
+		void SetTarget(string host);
+		void SetPort(int port);
+		string GetStringOption(string property);
+		void SetTimeoutMs(int timeout);
+		void ConfigureForward(int optionCode, string optionTag, string optionType, string optionValue);
+		void LoadServerCertificate(string trustedCertsFile);
+		void SetLogger(ILogger log);
+		void SetConnectionName(string value);
+		void SetDataSink(IDataSink sink);
+		void Send(byte[] data);
+		void SetConfigValue(string settingFile);
+		void SetStringSetting(string userName);
+		void SetIntSetting(int timeout);
+		void SetKeyValue(string config);
+		void SetCommand(string interruptibley);
+		void SetIntValue(int sessionLifetime);
+		bool IsConnected();
+		void SetEnabledFlag(bool interruptible);
+		void Flush();
+		int GetCount();
+		void Disconnect();
+		int GetStatus();
+		void Initialize();
+	}
+
+	/// <summary>Receives the bytes that arrive on a transport.</summary>
+	internal interface IDataSink
+	{
+		bool TrySendData(byte[] data, int offset, int count);
+	}
+
+	/// <summary>Receives whole data blocks from a transport in place of a data sink.</summary>
+	internal interface IDataHandler
+	{
+		void N(byte[] data);
+	}
+
+	/// <summary>Events of a socket connection.</summary>
+	internal interface IConnectionListener
+	{
+		void OnConnected(int statusCode, string description);
+		void OnServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept);
+		void OnDataIn(byte[] data, bool end);
+		void OnConnectionStatus(string connectionEvent, int statusCode, string description);
+		void OnDisconnected(int statusCode, string description);
+		void OnError(int errorCode, string description);
+		void OnReady();
+		void OnSslStatus(string message);
+	}
+
+	/// <summary>
+	/// The TCP client under TcpConnection2: connects to the remote host and port (P(true)), sends
+	/// (m, k), hands every block it receives to the listener's OnDataIn from a reader thread, and
+	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (x), using the
+	/// framework's SslStream. Settings: n host, O port, w mode, S timeout (seconds), A "name=value"
+	/// options, L/h/p the server and client certificates, j/i/U/c/H the firewall settings.
+	/// </summary>
+	internal sealed class SocketEngine : IDisposable
+	{
+		private readonly IConnectionListener listener;
+		private string host;
+		private int port;
+		private string sslStartMode = "NONE";
+		private int timeout = 30;
+		private bool useIPv6;
+		private string trustedCertFile;
+		private string trustedCertEncoded;
+		private X509Certificate2 clientCertificate;
+		private string firewallHost;
+		private int firewallPort;
+		private string firewallUser;
+		private string firewallPassword;
+		private int firewallType;
+		private bool enabled;
+		private TcpClient client;
+		private Stream stream;
+		private Thread reader;
+		private volatile bool connected;
+		private volatile bool switching;
+		private volatile bool readerIdle;
+		private int lastReceived;
+		private int lastSent;
+
+		public SocketEngine(IConnectionListener listener)
+		{
+			this.listener = listener;
+		}
+
+		/// <summary>Sets "name=value" options; a bare name reads the option back.</summary>
+		public string A(string option)
+		{
+			int eq = option.IndexOf('=');
+			string name = eq < 0 ? option : option.Substring(0, eq);
+			string value = eq < 0 ? null : option.Substring(eq + 1);
+			if (name.Equals("UseIPv6", StringComparison.OrdinalIgnoreCase))
+			{
+				if (value != null) useIPv6 = SecurityHelpers.ParseBool(value, false);
+				return useIPv6 ? "true" : "false";
+			}
+			if (name.Equals("SSLServerCACerts", StringComparison.OrdinalIgnoreCase))
+			{
+				if (value != null && trustedCertEncoded == null) trustedCertEncoded = value;
+				return trustedCertEncoded;
+			}
+			return value ?? "";
+		}
+
+		public void g(bool value) { enabled = value; }
+		public void n(string value) { host = value; }
+		public void O(int value) { port = value; }
+		public void w(string mode) { sslStartMode = mode ?? "NONE"; }
+		public void S(int seconds) { timeout = seconds; }
+		public int a() { return timeout; }
+
+		/// <summary>Server certificate from a file.</summary>
+		public void L(string file)
+		{
+			if (!File.Exists(file)) throw new FileNotFoundException(file);
+			trustedCertFile = file;
+		}
+
+		/// <summary>Server certificate from its encoded form.</summary>
+		public void h(int storeType, string encoded, string password, string subject)
+		{
+			trustedCertEncoded = encoded;
+		}
+
+		/// <summary>Client certificate: store type, store (file), password, subject.</summary>
+		public void p(int storeType, string store, string password, string subject)
+		{
+			clientCertificate = File.Exists(store) ? new X509Certificate2(store, password) : null;
+		}
+
+		/// <summary>Lets pending events run; received data is already handed on by the reader thread.</summary>
+		public void p() { Thread.Sleep(0); }
+
+		public void j(string value) { firewallHost = value; }
+		public void i(int value) { firewallPort = value; }
+		public void U(string value) { firewallUser = value; }
+		public void c(string value) { firewallPassword = value; }
+		public void H(int value) { firewallType = value; }
+		public string H() { return host; }
+
+		public bool w() { return connected; }
+		public int B() { return lastSent; }
+		public int I() { return lastReceived; }
+
+		/// <summary>Connects (true) or disconnects (false).</summary>
+		public void P(bool connect)
+		{
+			if (connect && !connected) Open();
+			else if (!connect && connected) Close(0, "Disconnected");
+		}
+
+		/// <summary>Drops what the reader holds; no stale bytes are queued here.</summary>
+		public void M() { }
+
+		public void m(byte[] data) { k(data, 0, data.Length); }
+
+		public void k(byte[] data, int offset, int length)
+		{
+			if (!connected) throw new IOException(LocalizedMessages.FormatMessage("The connection has been closed.", new object[0]));
+			stream.Write(data, offset, length);
+			stream.Flush();
+			lastSent = length;
+		}
+
+		private void Open()
+		{
+			if (!string.IsNullOrEmpty(firewallHost))
+			{
+				throw new NotSupportedException("Firewall " + firewallHost + ":" + firewallPort + " (type " + firewallType + ")");
+			}
+			client = new TcpClient(useIPv6 ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork);
+			IAsyncResult pending = client.BeginConnect(host, port, null, null);
+			if (!pending.AsyncWaitHandle.WaitOne(timeout > 0 ? timeout * 1000 : Timeout.Infinite))
+			{
+				client.Close();
+				throw new IOException(LocalizedMessages.FormatMessage("The operation timed out.", new object[0]));
+			}
+			client.EndConnect(pending);
+			client.NoDelay = true;
+			stream = client.GetStream();
+			connected = true;
+			listener.OnConnected(0, "OK");
+			reader = new Thread(ReadLoop);
+			reader.IsBackground = true;
+			reader.Start();
+		}
+
+		/// <summary>Starts TLS on the open connection (SSL start mode EXPLICIT).</summary>
+		public void x()
+		{
+			if (!connected) return;
+			if (!"EXPLICIT".Equals(sslStartMode, StringComparison.OrdinalIgnoreCase))
+			{
+				Close(0, "Disconnected");
+				return;
+			}
+			switching = true;
+			while (!readerIdle && connected) Thread.Sleep(1);
+			SslStream ssl = new SslStream(stream, true, ValidateServer);
+			X509CertificateCollection certificates = new X509CertificateCollection();
+			if (clientCertificate != null) certificates.Add(clientCertificate);
+			ssl.AuthenticateAsClient(host, certificates, System.Security.Authentication.SslProtocols.Tls12, false);
+			stream = ssl;
+			listener.OnSslStatus("TLS " + ssl.SslProtocol + " " + ssl.CipherAlgorithm);
+			switching = false;
+		}
+
+		private bool ValidateServer(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors)
+		{
+			bool[] accept = new bool[] { errors == SslPolicyErrors.None };
+			byte[] encoded = certificate == null ? null : certificate.GetRawCertData();
+			listener.OnServerAuthentication(encoded, certificate == null ? null : certificate.Subject, certificate == null ? null : certificate.Issuer, errors.ToString(), accept);
+			return accept[0];
+		}
+
+		private void ReadLoop()
+		{
+			byte[] buffer = new byte[40960];
+			try
+			{
+				while (connected)
+				{
+					if (switching || !(stream is SslStream))
+					{
+						// Before TLS the socket is polled, so that x can take the stream over between reads.
+						if (switching)
+						{
+							readerIdle = true;
+							Thread.Sleep(1);
+							continue;
+						}
+						readerIdle = false;
+						if (!client.Client.Poll(20000, SelectMode.SelectRead))
+						{
+							readerIdle = true;
+							continue;
+						}
+						if (switching) { readerIdle = true; continue; }
+					}
+					int count = stream.Read(buffer, 0, buffer.Length);
+					if (count <= 0)
+					{
+						break;
+					}
+					byte[] data = new byte[count];
+					Array.Copy(buffer, 0, data, 0, count);
+					lastReceived = count;
+					listener.OnDataIn(data, false);
+				}
+			}
+			catch (Exception ex)
+			{
+				if (connected) listener.OnError(1, ex.Message);
+			}
+			if (connected) Close(0, "Connection closed by the server.");
+		}
+
+		private void Close(int code, string description)
+		{
+			connected = false;
+			try { if (stream != null) stream.Close(); } catch (Exception) { }
+			try { if (client != null) client.Close(); } catch (Exception) { }
+			listener.OnDisconnected(code, description);
+		}
+
+		public void Dispose()
+		{
+			if (connected) Close(0, "Disposed");
+		}
+	}
+}
