@@ -3,6 +3,8 @@
 Partial Friend NotInheritable Class Globals
 
     Private Shared _factory As Microsoft.Office.Tools.Factory
+    Private Shared _DataPoint As DataPoint
+    Private Shared _ThisRibbonCollection As ThisRibbonCollection
 
     Private Sub New()
         MyBase.New()

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices.Marshal
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 
-Public Class Ribbon
+Partial Public Class Ribbon
 
     ''' <summary>
     ''' The Load handler is empty, so no ribbon control is set up at runtime here.
