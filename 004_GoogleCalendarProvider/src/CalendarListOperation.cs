@@ -4,7 +4,7 @@ namespace GoogleCalendarProvider {
 	internal class CalendarListOperation : OperationBase, Document, IResultHandler {
 		private RecordList<string> calendarNames = new RecordList<string>();
 		private string nextPageToken = "";
-		public void CollectCalendars(HttpHeaderSet record)
+		public void HandleRecord(HttpHeaderSet record)
         {
 			this.nextPageToken = record.bb("rows@next");
 			string text = record.bb("summary");
@@ -39,7 +39,7 @@ namespace GoogleCalendarProvider {
 			string result = "";
 			return result;
 		}
-		public void PrepareListRequest(HttpClientHelper context)
+		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
 			this.dqz.st("requestType", "GET");

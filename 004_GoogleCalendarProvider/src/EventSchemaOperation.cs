@@ -70,7 +70,7 @@ namespace GoogleCalendarProvider {
 			}
 			this.b.du();
 		}
-		public void DescribeColumns(HttpClientHelper context)
+		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
 			string text = context.dC("tablename");

@@ -15,6 +15,8 @@ namespace GoogleCalendarProvider {
 		public int size() { return Count; }
 		public T get(int index) { return this[index]; }
 		public void set(int index, T value) { this[index] = value; }
+		public int K() { return Count; }
+		public T yO(int index) { return this[index]; }
 	}
 
 	/// <summary>
@@ -78,6 +80,7 @@ namespace GoogleCalendarProvider {
 		public object get(object key) { return this[key]; }
 		public int size() { return Count; }
 		public void H(object key, object value) { this[key] = value; }
+		public object M(object key) { return this[key]; }
 	}
 
 	/// <summary>
@@ -88,6 +91,8 @@ namespace GoogleCalendarProvider {
 		public TextBuffer() { sb = new StringBuilder(); }
 		public TextBuffer(string s) { sb = new StringBuilder(s); }
 		public TextBuffer append(object o) { sb.Append(o); return this; }
+		public TextBuffer Eh(object o) { sb.Append(o); return this; }
+		public int J() { return sb.Length; }
 		public int length() { return sb.Length; }
 		public void setLength(int n) { sb.Length = n; }
 		public override string ToString() { return sb.ToString(); }

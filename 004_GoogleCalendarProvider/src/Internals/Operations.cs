@@ -1,0 +1,120 @@
+using System;
+using System.Collections;
+
+namespace GoogleCalendarProvider {
+	/// <summary>
+	/// An operation of the part: it runs against a context, reads its inputs there and hands each
+	/// row it makes to the context.
+	/// </summary>
+	internal interface Document {
+		string GetRootElement();
+		void Execute(HttpClientHelper context);
+	}
+
+	/// <summary>
+	/// Takes each row that an operation run through HttpClientHelper.executeDocument hands on.
+	/// </summary>
+	internal interface IResultHandler {
+		void HandleRecord(HttpHeaderSet record);
+	}
+
+	/// <summary>
+	/// Told of each row a response decoder completes; the row stands in the context's table row.
+	/// </summary>
+	internal interface IRowCallback {
+		void onRow(HttpClientHelper context);
+		void onRows(SimpleList<HttpHeaderSet> rows);
+	}
+
+	/// <summary>
+	/// Told of the response of an HTTP transfer: its headers, then its body in pieces (code 1).
+	/// </summary>
+	internal interface IRequestCallback {
+		void header(string name, string data);
+		void body(int code, long length, int bufferSize, byte[] buffer);
+	}
+
+	/// <summary>
+	/// Takes the characters that a CharsetDecoder decodes.
+	/// </summary>
+	internal interface ICharacterSink {
+		void character(char[] buffer, int start, int end);
+	}
+
+	/// <summary>
+	/// The context an operation runs in: its input record (the request settings), the row it is
+	/// filling, and where a finished row goes: to the handler given with executeDocument, else to
+	/// the context that started it, else to this context's own list of rows.
+	/// </summary>
+	internal class HttpClientHelper {
+		private HttpHeaderSet input;
+		private HttpHeaderSet tableRow = new HttpHeaderSet();
+		private readonly IResultHandler handler;
+		private readonly HttpClientHelper parent;
+		private readonly RecordList<HttpHeaderSet> rows = new RecordList<HttpHeaderSet>();
+		private readonly ObjectDictionary objects;
+
+		public HttpClientHelper(HttpHeaderSet input) : this(input, null, null, new ObjectDictionary()) { }
+
+		private HttpClientHelper(HttpHeaderSet input, IResultHandler handler, HttpClientHelper parent, ObjectDictionary objects) {
+			this.input = input ?? new HttpHeaderSet();
+			this.handler = handler;
+			this.parent = parent;
+			this.objects = objects;
+		}
+
+		/// <summary>The input record; the HTTP settings of a request are read from it.</summary>
+		public HttpHeaderSet getUri() { return input; }
+		public HttpHeaderSet GetInputSet() { return input; }
+		public string getValue(string name) { return input.getValue(name); }
+		public string getValue(string name, int i) { return input.getValue(name, i); }
+		public int getValueCount(string name) { return input.getValueCount(name); }
+
+		/// <summary>The row being filled.</summary>
+		public HttpHeaderSet getTableRow() { return tableRow; }
+		public void addColumn(string name, string value) { tableRow.setValue(name, value); }
+		public void setTableRow(HttpHeaderSet row) { tableRow = row; }
+		public HttpHeaderSet newRow() { return new HttpHeaderSet(); }
+
+		/// <summary>Hands the row on and starts a new one.</summary>
+		public void next() {
+			HttpHeaderSet row = tableRow;
+			tableRow = new HttpHeaderSet();
+			Push(row);
+		}
+
+		private void Push(HttpHeaderSet row) {
+			if (handler != null) handler.HandleRecord(row);
+			else if (parent != null) parent.Push(row);
+			else rows.Add(row);
+		}
+
+		/// <summary>The rows this context kept.</summary>
+		public RecordList<HttpHeaderSet> getRows() { return rows; }
+
+		public object GetObject(string name) { return objects[name]; }
+		public void SetObject(string name, object value) { objects[name] = value; }
+
+		/// <summary>
+		/// Runs an operation on the given input; the rows it finishes go to the handler, or without
+		/// one to this context.
+		/// </summary>
+		public void executeDocument(Document document, HttpHeaderSet variables) { executeDocument(document, variables, null); }
+
+		public void executeDocument(Document document, HttpHeaderSet variables, IResultHandler resultHandler) {
+			HttpClientHelper child = new HttpClientHelper(variables, resultHandler, this, objects);
+			document.Execute(child);
+		}
+
+		// The short and the procedure-style names the operations use for the same members.
+		public string dC(string name) { return getValue(name); }
+		public HttpHeaderSet dW() { return getTableRow(); }
+		public void du() { next(); }
+		public void Xb(string name, string value) { addColumn(name, value); }
+		public void lA(Document document, HttpHeaderSet variables, IResultHandler resultHandler) { executeDocument(document, variables, resultHandler); }
+		public string GetInput(string name) { return getValue(name); }
+		public void SetOutput(string name, string value) { addColumn(name, value); }
+		public void PushOutput() { next(); }
+		public HttpHeaderSet NewRecord() { return newRow(); }
+	}
+}
