@@ -63,13 +63,13 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
     /// <summary>
     /// Adds the account id to each row. It stays empty when listing accounts.
     /// </summary>
-    public void EmitRow(IOperationContext context)
+    public void SetNextPage(IOperationContext context)
       {
       context.yL("accountId",accountId);
       context.Ws();
       }
 
-    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+    public void OnResponse(IResultSink<ExecutionContext2> results)
       {
       }
     public string Describe()

@@ -7,7 +7,7 @@ namespace Twitter.Connector
 		/// Any failure during the load is rethrown as an ApiException built from the original
 		/// exception.
 		/// </summary>
-		public void k(IOperationContext context) {
+		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
 				this.LoadSettings(Connection.Wu());
@@ -53,7 +53,7 @@ namespace Twitter.Connector
 	internal class AdsAccountsConnector : TwitterConnectorBase, ICommand {
 		internal static char[] Delimiters;
 
-		public void k(IOperationContext context) {
+		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
 				LoadAccounts(Connection.Wu());
@@ -86,7 +86,7 @@ namespace Twitter.Connector
 	/// </summary>
 	internal class AvailableAudiencesConnector : TwitterConnectorBase, ICommand, IResumable {
 		private string accountId;
-		public void k(IOperationContext context) {
+		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
 				this.LoadAudiences(Connection.Wu());
@@ -114,11 +114,11 @@ namespace Twitter.Connector
 		/// Stores the resolved account id in the context so that a resumed page targets the same
 		/// account.
 		/// </summary>
-		public void Iy(IOperationContext context) {
+		public void SetNextPage(IOperationContext context) {
 			context.yL("accountId", accountId);
 	        context.Ws();
 	    }
-	    public void Ie(IResultSink<ExecutionContext2> sink) {
+	    public void OnResponse(IResultSink<ExecutionContext2> sink) {
 	    }
 		
 		public string I() {

@@ -262,7 +262,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     /// Called once for each parsed record. For DAY or HOUR granularity, each metric holds a
     /// comma-separated series, and every index in that series becomes its own row.
     /// </summary>
-    public void EmitRows(IOperationContext context)
+    public void SetNextPage(IOperationContext context)
       {
       string start = context.Wn().LL("start_time");
       string end = context.Wn().LL("end_time");
@@ -344,7 +344,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       rows.Add(row);
       }
 
-    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+    public void OnResponse(IResultSink<ExecutionContext2> results)
       {
       }
     public string Describe()

@@ -82,7 +82,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         VerifyResponse("json",response);
         }
       }
-    public void EmitInsightRows(IOperationContext context)
+    public void SetNextPage(IOperationContext context)
       {
       ExecutionContext2 row = context.WA();
       StringHelper.gI(context.Wn(),row,true);
@@ -108,7 +108,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         }
       }
 
-    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+    public void OnResponse(IResultSink<ExecutionContext2> results)
       {
       }
     public string Describe()

@@ -87,12 +87,12 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       return result;
       }
 
-    public void EmitRow(IOperationContext context)
+    public void SetNextPage(IOperationContext context)
       {
       context.Ws();
       }
 
-    public void ReceiveResults(IResultSink<ExecutionContext2> results)
+    public void OnResponse(IResultSink<ExecutionContext2> results)
       {
       }
 

@@ -10,11 +10,11 @@ namespace Twitter.Connector {
   internal class OAuthTokenQuery : TwitterQueryBase, ICommand, IRowReceiver {
 
     /// <summary>Gets the OAuth token and writes it to the context.</summary>
-    public void ProcessCallback(IOperationContext context) {
+    public void Execute(IOperationContext context) {
       this.Context = context;
       this.Request = context.WA();
       StringHelper.gI(context.Wu(), this.Request, false);
-      ConnectionHelper.Y(context, this.Request);
+      ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 
       //normalize the callback url
       if (!(StringHelper.Ry(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
@@ -71,7 +71,7 @@ namespace Twitter.Connector {
       return help;
     }
 
-    public void CollectResponse(ExecutionContext2 record) {
+    public void ReceiveRow(ExecutionContext2 record) {
       Item item = ((RecordAdapter)(object)record).B();
       this.Rows.Add(item);
     }

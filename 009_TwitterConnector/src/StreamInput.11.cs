@@ -161,7 +161,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
   }
 
 #line 139 "StreamInput.10"
-  public void HandleStatusMessage(IOperationContext aoutput )
+  public void SetNextPage(IOperationContext aoutput )
   {
     ExecutionContext2 output = Connection.CurrentItem();
     
@@ -203,7 +203,7 @@ class FilterStreamOperation: TwitterConnectorBase, ICommand, IStreamListener, IS
   }
   
 #line 155 "StreamInput.10"
-  public void OnItemsReceived( IResultSink<ExecutionContext2> aitems )
+  public void OnResponse(IResultSink<ExecutionContext2> aitems )
   {
   }
 
@@ -704,7 +704,7 @@ class FavoritesListOperation: TwitterConnectorBase, ICommand, IResumable
   }
 
 #line 79 "StreamInput.14"
-  public void OnItemsReceived(IResultSink<ExecutionContext2> array)
+  public void OnResponse(IResultSink<ExecutionContext2> array)
   {
   }
 }

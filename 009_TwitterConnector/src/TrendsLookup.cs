@@ -122,7 +122,7 @@ namespace Twitter.Connector {
     /// Row callback shared by both requests; which decides whether a row sets the woeid or is
     /// output as a trend.
     /// </summary>
-    public void ProcessTrendResults(IOperationContext output)
+    public void SetNextPage(IOperationContext output)
         {
         if (which == WHICH_WOEID)
         {
@@ -149,7 +149,7 @@ namespace Twitter.Connector {
         }
     }
 
-    public void HandleResults(IResultSink<ExecutionContext2> response) {
+    public void OnResponse(IResultSink<ExecutionContext2> response) {
     } 
 
   }

@@ -29,7 +29,7 @@ internal class TwitterAuthCommand : ICommand
     /// Runs OAuth. App mode opens a local browser callback, Web mode exchanges the given request
     /// token, and app-only mode fetches a client-credentials bearer token.
     /// </summary>
-    public void Authenticate(IOperationContext context) {
+    public void Execute(IOperationContext context) {
         TwitterConnector connector = new TwitterConnector(context);
         if (!StringHelper.Ry(context.WQ("oauth_client_id")) && !StringHelper.Ry(context.WQ("oauth_client_secret")))
         {

@@ -7,10 +7,10 @@ namespace Twitter.Connector{
   /// Checks the configured credentials by making one real call, picked by the auth mode.
   /// </summary>
   internal class TwitterConnectionTester : TwitterQueryBase, ICommand, IRowReceiver{
-    public void TestConnection(IOperationContext context){
+    public void Execute(IOperationContext context){
       Initialize(context, false);
-      string accessToken = ConnectionHelper.q(this.Connection);
-      string accessTokenSecret =  ConnectionHelper.h(this.Connection);
+      string accessToken = ConnectionHelper.GetAccessToken(this.Connection);
+      string accessTokenSecret =  ConnectionHelper.GetAccessTokenSecret(this.Connection);
       bool useAppOnlyAuth = false;
       if (!StringHelper.Ry(this.Connection.GetConnectionProperty("useapponlyauthentication"))){
         useAppOnlyAuth = StringHelper.PL(this.Connection.GetConnectionProperty("useapponlyauthentication"), false);

@@ -68,7 +68,7 @@ namespace Twitter.Connector {
     }
 
 
-    public void CollectResponse(ExecutionContext2 record) {
+    public void ReceiveRow(ExecutionContext2 record) {
       Item item = ((RecordAdapter)(object)record).B();
       this.responses.Add(item);
     }

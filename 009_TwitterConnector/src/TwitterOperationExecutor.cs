@@ -27,8 +27,8 @@ namespace Twitter.Connector{
 
     public void Execute(IOperationContext context){
       Initialize(context, true);
-      string accessToken = ConnectionHelper.q(Connection);
-      string accessTokenSecret =  ConnectionHelper.h(Connection);
+      string accessToken = ConnectionHelper.GetAccessToken(Connection);
+      string accessTokenSecret =  ConnectionHelper.GetAccessTokenSecret(Connection);
       bool useAppOnlyAuth = false;
       if (!StringHelper.Ry(Connection.GetConnectionProperty("useapponlyauthentication"))){
         useAppOnlyAuth = StringHelper.PL(Connection.GetConnectionProperty("useapponlyauthentication"), false);
@@ -56,7 +56,7 @@ namespace Twitter.Connector{
       base.SourceRecord = base.Context.WA();
       // A '*' in pseudocolumns asks for every input to be copied onto the source record.
       if (!StringHelper.Ry(context.WQ("pseudocolumns")) && context.WQ("pseudocolumns").IndexOf('*') != -1) {
-        ConnectionHelper.C(base.SourceRecord, base.Context);
+        ConnectionHelper.CopyDefaultSettings(base.SourceRecord, base.Context);
       }
       if (Query.IsStoredProcedure()) {
         RunStoredProcedure(operationName);
@@ -191,8 +191,8 @@ namespace Twitter.Connector{
             this.OperationName = "twitterListStatuses";
           } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
             this.OperationName = "twitterSearch";
-          } else if (!StringHelper.Ry(ConnectionHelper.G(Connection))) {
-            this.Request.eP("searchterms", ConnectionHelper.G(Connection));
+          } else if (!StringHelper.Ry(ConnectionHelper.GetSearchTerms(Connection))) {
+            this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterSearch";
           } else if (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "You must specify the SearchTerms, User, or List fields to retrieve Tweets with application-only authentication.", new object[0]);
@@ -223,8 +223,8 @@ namespace Twitter.Connector{
             this.Request.eP("user_id", context.WQ("id"));
           } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
             OperationName = "twitterUserSearch";
-          } else if (!StringHelper.Ry(ConnectionHelper.G(Connection))) {
-            this.Request.eP("searchterms", ConnectionHelper.G(Connection));
+          } else if (!StringHelper.Ry(ConnectionHelper.GetSearchTerms(Connection))) {
+            this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterUserSearch";
           }
 

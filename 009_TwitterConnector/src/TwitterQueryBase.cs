@@ -54,7 +54,7 @@ namespace Twitter.Connector {
         // Error paths and codes must be set on the request before any call, so that service errors
         // are recognised.
         StringHelper.A(this.Request, ErrorPaths.ErrorMessagePaths, ErrorPaths.ErrorCodePaths, ErrorPaths.DuplicateErrorCodePaths, ErrorPaths.UnavailableCodes, "EQUALS");
-        ConnectionHelper.Y(context, this.Request);
+        ConnectionHelper.ApplyConnectionSettings(context, this.Request);
         SqlOptions.SetEnhancedSqlSupport(StringHelper.PL(this.Request.LL("SupportEnhancedSQL"), true));
 
         if (!StringHelper.Ry(context.WQ("include_entities"))) {

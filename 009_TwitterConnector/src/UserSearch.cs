@@ -82,7 +82,7 @@ namespace Twitter.Connector
 			return textBuilder.ToString();
 		}
 
-		public void SaveState(IOperationContext context)
+		public void SetNextPage(IOperationContext context)
 		{
 			context.GetOutput().SetValue("nextpage", nextPage);
 			context.Flush();

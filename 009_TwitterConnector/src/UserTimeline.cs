@@ -107,11 +107,11 @@ namespace Twitter.Connector {
     /// Next token is the last row's id minus 1, e.g. id 1000 gives 999, because max_id is inclusive
     /// and would repeat that row; a missing id becomes 0 and yields -1.
     /// </summary>
-    public void UpdatePagination(IOperationContext output) {
+    public void SetNextPage(IOperationContext output) {
                 output.Wn().eP("nextpage", (StringHelper.Px(output.Wn().LL("id"), 0L) - 1L).ToString());
                 output.Ws();
         }
-    public void HandleResults(IResultSink<ExecutionContext2> e) {
+    public void OnResponse(IResultSink<ExecutionContext2> e) {
     } 
   }
 }

@@ -1,0 +1,256 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Text;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+    /// Ordered string-keyed map of the part: request parameters, filters, column maps. Keys keep
+    /// the order in which they were first added.
+    /// </summary>
+    internal class ItemBag
+    {
+        private readonly List<string> keys = new List<string>();
+        private readonly Dictionary<string, object> values = new Dictionary<string, object>();
+
+        /// <summary>Puts a value; an existing key keeps its place and gets the new value.</summary>
+        public void E(string key, object value)
+        {
+            if (!values.ContainsKey(key))
+                keys.Add(key);
+            values[key] = value;
+        }
+
+        public void Add(string key, object value)
+        {
+            E(key, value);
+        }
+
+        /// <summary>The value for key, or null.</summary>
+        public object q(string key)
+        {
+            object value;
+            return values.TryGetValue(key, out value) ? value : null;
+        }
+
+        public object Get(string key)
+        {
+            return q(key);
+        }
+
+        public bool ContainsKey(string key)
+        {
+            return values.ContainsKey(key);
+        }
+
+        public void Remove(string key)
+        {
+            if (values.Remove(key))
+                keys.Remove(key);
+        }
+
+        public void Clear()
+        {
+            keys.Clear();
+            values.Clear();
+        }
+
+        /// <summary>The number of keys.</summary>
+        public int M()
+        {
+            return keys.Count;
+        }
+
+        /// <summary>A cursor over a snapshot of the keys.</summary>
+        public Cursor C()
+        {
+            return new Cursor(keys.ToArray());
+        }
+
+        internal IEnumerable<string> Keys
+        {
+            get { return keys; }
+        }
+    }
+
+    /// <summary>
+    /// Forward cursor: LH moves to the next entry and says whether there is one, Lg returns it.
+    /// </summary>
+    internal class Cursor
+    {
+        private readonly object[] items;
+        private int index = -1;
+
+        public Cursor(object[] items)
+        {
+            this.items = items;
+        }
+
+        public bool LH()
+        {
+            index++;
+            return index < items.Length;
+        }
+
+        public object Lg()
+        {
+            return items[index];
+        }
+    }
+
+    /// <summary>
+    /// List of objects: G is the count, h the item at an index.
+    /// </summary>
+    internal class ItemList
+    {
+        private readonly List<object> items = new List<object>();
+
+        public void Add(object item)
+        {
+            items.Add(item);
+        }
+
+        public void Clear()
+        {
+            items.Clear();
+        }
+
+        public bool Contains(object item)
+        {
+            return items.Contains(item);
+        }
+
+        public int G()
+        {
+            return items.Count;
+        }
+
+        public object h(int index)
+        {
+            return items[index];
+        }
+    }
+
+    /// <summary>
+    /// Typed list used for collected results: Add, DH (item at index) and w (count).
+    /// </summary>
+    internal class IResultSink<T>
+    {
+        private readonly List<T> items = new List<T>();
+
+        public void Add(T item)
+        {
+            items.Add(item);
+        }
+
+        public T DH(int index)
+        {
+            return items[index];
+        }
+
+        public int w()
+        {
+            return items.Count;
+        }
+    }
+
+    /// <summary>
+    /// Typed list of names: Add, M (item at index) and l (count).
+    /// </summary>
+    internal class StringCollection<T>
+    {
+        private readonly List<T> items = new List<T>();
+
+        public void Add(T item)
+        {
+            items.Add(item);
+        }
+
+        public T M(int index)
+        {
+            return items[index];
+        }
+
+        public int l()
+        {
+            return items.Count;
+        }
+    }
+
+    /// <summary>
+    /// Typed hash table: V puts, M gets (default when missing), Add adds.
+    /// </summary>
+    internal class IndexTable<TKey, TValue>
+    {
+        private readonly Dictionary<TKey, TValue> map = new Dictionary<TKey, TValue>();
+
+        public void V(TKey key, TValue value)
+        {
+            map[key] = value;
+        }
+
+        public void Add(TKey key, TValue value)
+        {
+            map[key] = value;
+        }
+
+        public TValue M(TKey key)
+        {
+            TValue value;
+            return map.TryGetValue(key, out value) ? value : default(TValue);
+        }
+
+        public bool ContainsKey(TKey key)
+        {
+            return map.ContainsKey(key);
+        }
+    }
+
+    /// <summary>
+    /// String builder of the part: Ft and Append add text, AppendLine adds a line, q is the length.
+    /// </summary>
+    internal class TextBuilder
+    {
+        private readonly StringBuilder sb = new StringBuilder();
+
+        public TextBuilder Ft(string text)
+        {
+            sb.Append(text);
+            return this;
+        }
+
+        public TextBuilder Ft(char c)
+        {
+            sb.Append(c);
+            return this;
+        }
+
+        public TextBuilder Append(string text)
+        {
+            sb.Append(text);
+            return this;
+        }
+
+        public TextBuilder AppendLine(string text)
+        {
+            sb.Append(text).Append('\n');
+            return this;
+        }
+
+        public int q()
+        {
+            return sb.Length;
+        }
+
+        public void SetLength(int length)
+        {
+            sb.Length = length;
+        }
+
+        public override string ToString()
+        {
+            return sb.ToString();
+        }
+    }
+}

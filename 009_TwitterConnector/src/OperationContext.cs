@@ -1,0 +1,315 @@
+using System;
+using System.Collections.Generic;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+    /// An operation of the part: runs against the context it is given.
+    /// </summary>
+    internal interface ICommand
+    {
+        void Execute(IOperationContext context);
+    }
+
+    /// <summary>
+    /// Takes the rows that a sub-operation emits.
+    /// </summary>
+    internal interface IRowReceiver
+    {
+        void ReceiveRow(ExecutionContext2 row);
+    }
+
+    /// <summary>
+    /// An operation that pages: SetNextPage is called for each parsed row (it stores the next page
+    /// token on the row and emits it), OnResponse once with the rows of the response.
+    /// </summary>
+    internal interface IResumable
+    {
+        void SetNextPage(IOperationContext context);
+        void OnResponse(IResultSink<ExecutionContext2> rows);
+    }
+
+    /// <summary>
+    /// A value kept in a connection's state store.
+    /// </summary>
+    internal interface IValueHolder
+    {
+        void Release();
+    }
+
+    /// <summary>
+    /// Per-connection store of values kept between queries: yL reads, IH writes.
+    /// </summary>
+    internal interface IStateStore
+    {
+        IValueHolder yL(string name);
+        void IH(string name, IValueHolder value);
+    }
+
+    /// <summary>
+    /// A running stream of records: Lt says whether a record is ready (waiting for it), Ly is the
+    /// current record, Lx writes it to a context and moves on, LZ sets the timeout, LQ the page
+    /// size, Le closes the stream.
+    /// </summary>
+    internal interface IEventStream
+    {
+        bool Lt();
+        ExecutionContext2 Ly();
+        void Lx(IOperationContext context);
+        void LZ(int timeout);
+        void LQ(int pageSize);
+        void Le();
+    }
+
+    /// <summary>
+    /// Holds an open stream in the state store between page requests.
+    /// </summary>
+    internal class StreamHolder : IValueHolder
+    {
+        public IEventStream Y;
+
+        public void Release()
+        {
+            if (Y != null)
+                Y.Le();
+            Y = null;
+        }
+    }
+
+    /// <summary>
+    /// What an operation sees: its input record, the output row it is filling, the objects of the
+    /// connection it runs on, and the means to run other operations.
+    /// </summary>
+    internal interface IOperationContext
+    {
+        /// <summary>The first input value under name, or "".</summary>
+        string WQ(string name);
+        string GetInput(string name);
+        string Get(string name);
+        string Get(string name, int index);
+        /// <summary>The number of input values under name.</summary>
+        int WO(string name);
+        int Count(string name);
+        /// <summary>The input value at index under name, or "".</summary>
+        string yW(string name, int index);
+        /// <summary>The input record.</summary>
+        ExecutionContext2 Wu();
+        ExecutionContext2 GetExecutionContext();
+        ExecutionContext2 Attributes();
+        /// <summary>A new empty record.</summary>
+        ExecutionContext2 WA();
+        /// <summary>The output row being filled.</summary>
+        ExecutionContext2 Wn();
+        ExecutionContext2 GetOutput();
+        ExecutionContext2 GetRecord();
+        ExecutionContext2 CurrentItem();
+        /// <summary>Sets a value of the output row.</summary>
+        void yL(string name, string value);
+        void AddOutput(string name, string value);
+        void SetOutput(string name, string value);
+        void It(string name, string value, int flags);
+        /// <summary>Removes output values whose names match a pattern ("*": all).</summary>
+        void WZ(string pattern);
+        /// <summary>Emits the output row and starts a new one.</summary>
+        void Ws();
+        void Next();
+        void Flush();
+        void Close();
+        /// <summary>An object of the run: "connection", "query", "parameters", "statestore".</summary>
+        object LR(string name);
+        /// <summary>Runs command on input, handing each emitted row to receiver.</summary>
+        void IR(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
+        /// <summary>Runs command on input and returns the emitted rows.</summary>
+        ExecutionContext2[] Ie(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
+        ExecutionContext2[] yv(ICommand command, ExecutionContext2 input);
+        /// <summary>Runs command on input; its rows are emitted as this context's rows.</summary>
+        void yg(ICommand command, ExecutionContext2 input);
+        /// <summary>Starts command on input as a stream of records.</summary>
+        IEventStream yn(ICommand command, ExecutionContext2 input);
+    }
+
+    /// <summary>
+    /// The operation context: an input record, the row being filled, and where emitted rows go (a
+    /// receiver, a list, or both). Sub-operations get a context of their own that shares the
+    /// objects of this one.
+    /// </summary>
+    internal class ContextWrapper : IOperationContext
+    {
+        private readonly ExecutionContext2 input;
+        private readonly Dictionary<string, object> objects;
+        private readonly IRowReceiver receiver;
+        private readonly List<ExecutionContext2> rows = new List<ExecutionContext2>();
+        private ExecutionContext2 output = new RecordAdapter();
+
+        public ContextWrapper(ExecutionContext2 input, IRowReceiver receiver)
+            : this(input, new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase), receiver)
+        {
+        }
+
+        private ContextWrapper(ExecutionContext2 input, Dictionary<string, object> objects, IRowReceiver receiver)
+        {
+            this.input = input ?? new RecordAdapter();
+            this.objects = objects;
+            this.receiver = receiver;
+        }
+
+        /// <summary>Sets an object of the run, read back through LR.</summary>
+        public void SetObject(string name, object value)
+        {
+            objects[name] = value;
+        }
+
+        /// <summary>The rows emitted so far.</summary>
+        public ExecutionContext2[] GetRows()
+        {
+            return rows.ToArray();
+        }
+
+        public string WQ(string name) { return input.LL(name); }
+        public string GetInput(string name) { return input.LL(name); }
+        public string Get(string name) { return input.LL(name); }
+        public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
+        public int WO(string name) { return input.LF(name); }
+        public int Count(string name) { return input.LF(name); }
+        public string yW(string name, int index) { return input.eD(name, index) ?? ""; }
+        public ExecutionContext2 Wu() { return input; }
+        public ExecutionContext2 GetExecutionContext() { return input; }
+        public ExecutionContext2 Attributes() { return input; }
+        public ExecutionContext2 WA() { return new RecordAdapter(); }
+        public ExecutionContext2 Wn() { return output; }
+        public ExecutionContext2 GetOutput() { return output; }
+        public ExecutionContext2 GetRecord() { return output; }
+        public ExecutionContext2 CurrentItem() { return output; }
+        public void yL(string name, string value) { output.eP(name, value); }
+        public void AddOutput(string name, string value) { output.eP(name, value); }
+        public void SetOutput(string name, string value) { output.eP(name, value); }
+        public void It(string name, string value, int flags) { output.eP(name, value); }
+
+        public void WZ(string pattern)
+        {
+            if (pattern == "*")
+            {
+                output.LH(null);
+                return;
+            }
+            output.LH(pattern);
+        }
+
+        public void Ws()
+        {
+            ExecutionContext2 row = output;
+            output = new RecordAdapter();
+            rows.Add(row);
+            if (receiver != null)
+                receiver.ReceiveRow(row);
+        }
+
+        public void Next() { Ws(); }
+        public void Flush() { Ws(); }
+        public void Close() { Ws(); }
+
+        public object LR(string name)
+        {
+            object value;
+            return objects.TryGetValue(name, out value) ? value : null;
+        }
+
+        /// <summary>A context for a sub-operation that shares this one's objects.</summary>
+        public ContextWrapper Child(ExecutionContext2 childInput, IRowReceiver childReceiver)
+        {
+            return new ContextWrapper(childInput, objects, childReceiver);
+        }
+
+        public void IR(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
+        {
+            command.Execute(Child(childInput, childReceiver));
+        }
+
+        /// <summary>Like IR; the last record is the template of the sub-operation's output rows.</summary>
+        public void Z(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver, ExecutionContext2 template)
+        {
+            ContextWrapper child = Child(childInput, childReceiver);
+            if (template != null)
+                child.output.X(template.i());
+            command.Execute(child);
+        }
+
+        public ExecutionContext2[] Ie(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
+        {
+            ContextWrapper child = Child(childInput, childReceiver);
+            command.Execute(child);
+            return child.GetRows();
+        }
+
+        public ExecutionContext2[] yv(ICommand command, ExecutionContext2 childInput)
+        {
+            return Ie(command, childInput, null);
+        }
+
+        public void yg(ICommand command, ExecutionContext2 childInput)
+        {
+            ContextWrapper child = Child(childInput, null);
+            command.Execute(child);
+            foreach (ExecutionContext2 row in child.GetRows())
+            {
+                output.X(row.i());
+                Ws();
+            }
+        }
+
+        public IEventStream yn(ICommand command, ExecutionContext2 childInput)
+        {
+            return new RowStream(this, command, childInput);
+        }
+    }
+
+    /// <summary>
+    /// The stream that yn returns: the command runs on the first Lt, and its rows are handed out
+    /// one by one.
+    /// </summary>
+    internal class RowStream : IEventStream
+    {
+        private readonly ContextWrapper owner;
+        private readonly ICommand command;
+        private readonly ExecutionContext2 input;
+        private ExecutionContext2[] rows;
+        private int index;
+        private int timeout;
+        private int pageSize;
+
+        public RowStream(ContextWrapper owner, ICommand command, ExecutionContext2 input)
+        {
+            this.owner = owner;
+            this.command = command;
+            this.input = input;
+        }
+
+        public bool Lt()
+        {
+            if (rows == null)
+                rows = owner.Ie(command, input, null);
+            return index < rows.Length;
+        }
+
+        public ExecutionContext2 Ly()
+        {
+            return rows[index];
+        }
+
+        public void Lx(IOperationContext context)
+        {
+            ExecutionContext2 row = rows[index++];
+            context.Wn().X(row.i());
+            context.Ws();
+        }
+
+        public void LZ(int timeout) { this.timeout = timeout; }
+        public void LQ(int pageSize) { this.pageSize = pageSize; }
+
+        public void Le()
+        {
+            rows = new ExecutionContext2[0];
+            index = 0;
+        }
+    }
+}

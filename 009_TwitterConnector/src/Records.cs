@@ -1,0 +1,185 @@
+using System;
+using System.Collections.Generic;
+
+namespace Twitter.Connector
+{
+    /// <summary>
+    /// One named value of a record.
+    /// </summary>
+    internal sealed class ItemAttribute
+    {
+        public string Name;
+        public string Value;
+
+        public ItemAttribute(string name, string value)
+        {
+            Name = name;
+            Value = value;
+        }
+    }
+
+    /// <summary>
+    /// A record: an ordered list of named values, where one name may occur several times (a
+    /// multi-valued input such as aggregatexpaths). Names compare without regard to case.
+    /// </summary>
+    internal class Item
+    {
+        protected readonly List<ItemAttribute> attributes = new List<ItemAttribute>();
+
+        /// <summary>The number of values held under name.</summary>
+        public int i(string name)
+        {
+            int count = 0;
+            foreach (ItemAttribute a in attributes)
+                if (string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase))
+                    count++;
+            return count;
+        }
+
+        /// <summary>A copy of all values, in order.</summary>
+        public ItemAttribute[] i()
+        {
+            List<ItemAttribute> copy = new List<ItemAttribute>();
+            foreach (ItemAttribute a in attributes)
+                copy.Add(new ItemAttribute(a.Name, a.Value));
+            return copy.ToArray();
+        }
+
+        /// <summary>
+        /// The first value under name, or "" when there is none; "name#n" is the n-th value
+        /// (1-based).
+        /// </summary>
+        public string h(string name)
+        {
+            int hash = name.LastIndexOf('#');
+            int n;
+            string value = hash > 0 && int.TryParse(name.Substring(hash + 1), out n) && n > 0
+                ? Find(name.Substring(0, hash), n - 1)
+                : Find(name, 0);
+            return value ?? "";
+        }
+
+        /// <summary>Adds every given value, replacing values of the same names.</summary>
+        public void X(ItemAttribute[] values)
+        {
+            foreach (ItemAttribute a in values)
+                Remove(a.Name);
+            foreach (ItemAttribute a in values)
+                attributes.Add(new ItemAttribute(a.Name, a.Value));
+        }
+
+        protected string Find(string name, int index)
+        {
+            int seen = 0;
+            foreach (ItemAttribute a in attributes)
+            {
+                if (string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase))
+                {
+                    if (seen == index)
+                        return a.Value;
+                    seen++;
+                }
+            }
+            return null;
+        }
+
+        protected void Remove(string name)
+        {
+            attributes.RemoveAll(a => string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase));
+        }
+    }
+
+    /// <summary>
+    /// The record that operations read their inputs from and write their outputs to. A name that
+    /// ends in '#' adds one more value under the name without it; any other name replaces the
+    /// values held under it, and a null value removes them.
+    /// </summary>
+    internal class ExecutionContext2 : Item
+    {
+        /// <summary>The first value under name, or "".</summary>
+        public string LL(string name)
+        {
+            return h(name);
+        }
+
+        public string Get(string name)
+        {
+            return h(name);
+        }
+
+        public string GetValue(string name)
+        {
+            return h(name);
+        }
+
+        /// <summary>The value at index under name, or null.</summary>
+        public string eD(string name, int index)
+        {
+            return Find(name, index);
+        }
+
+        public void eP(string name, string value)
+        {
+            if (name.EndsWith("#"))
+            {
+                if (value != null)
+                    attributes.Add(new ItemAttribute(name.Substring(0, name.Length - 1), value));
+                return;
+            }
+            int at = attributes.FindIndex(a => string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase));
+            Remove(name);
+            if (value == null)
+                return;
+            if (at < 0 || at > attributes.Count)
+                attributes.Add(new ItemAttribute(name, value));
+            else
+                attributes.Insert(at, new ItemAttribute(name, value));
+        }
+
+        public void SetValue(string name, string value)
+        {
+            eP(name, value);
+        }
+
+        /// <summary>The number of values under name.</summary>
+        public int LF(string name)
+        {
+            return i(name);
+        }
+
+        /// <summary>Removes the values under name; null removes every value.</summary>
+        public void LH(string name)
+        {
+            if (name == null)
+                attributes.Clear();
+            else
+                Remove(name);
+        }
+
+        /// <summary>The distinct names, in order of first occurrence.</summary>
+        public string[] WZ()
+        {
+            List<string> names = new List<string>();
+            foreach (ItemAttribute a in attributes)
+            {
+                bool seen = false;
+                foreach (string n in names)
+                    if (string.Equals(n, a.Name, StringComparison.OrdinalIgnoreCase)) { seen = true; break; }
+                if (!seen)
+                    names.Add(a.Name);
+            }
+            return names.ToArray();
+        }
+    }
+
+    /// <summary>
+    /// The records the operation context hands out; B gives the record as a plain Item.
+    /// </summary>
+    internal class RecordAdapter : ExecutionContext2
+    {
+        public Item B()
+        {
+            return this;
+        }
+    }
+}
