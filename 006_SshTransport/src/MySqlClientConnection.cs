@@ -765,7 +765,7 @@ namespace SshTransport {
       statement.Execute(results);
 
       while (results.Next()) {
-        id = (int)results.GetValue(2, (int)FieldType.Int32);
+        id = (int)(results.GetValue(2, (int)FieldType.Int32) ?? 0);
         name = (String)results.GetValue(1, (int)FieldType.String);
 
         if (name != null) {
