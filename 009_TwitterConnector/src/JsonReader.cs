@@ -118,6 +118,38 @@ namespace Twitter.Connector
         /// <summary>Releases the reader's input.</summary>
         public void CloseConnection() { }
 
+        // The streaming operation's names for the settings above.
+        private string repeatPath = "/json";
+        public void SetNeedFlush(bool value) { }
+        public void SetStreamingMode(bool value) { }
+        public void SetStreamPageSize(int value) { }
+        public void SetSource(int value) { }
+        public void SetContentType(string value) { }
+        public void SetAggregationList(ItemBag value) { w(value); }
+        public void SetElementMap(ItemBag value, string path, bool relative) { h(value); repeatPath = path; }
+        public void Register(IResumable value) { q(value); }
+
+        /// <summary>
+        /// Reads the records received so far from a stream: objects joined by commas, the whole
+        /// possibly opened with '[' and ended with ','. Each record is written to the context.
+        /// </summary>
+        public void SendResult(string content)
+        {
+            SendResult(content, repeatPath);
+        }
+
+        public void SendResult(string content, string path)
+        {
+            string text = (content ?? "").Trim();
+            if (text.StartsWith("["))
+                text = text.Substring(1);
+            text = text.TrimEnd(',', ' ', '\r', '\n', ']');
+            if (text.Length == 0)
+                return;
+            rows = new IResultSink<ExecutionContext2>();
+            Read("[" + text + "]", new ItemBag(), path, true);
+        }
+
         // ---- JSON model: objects are lists of pairs (order kept), arrays lists, numbers and
         // literals JsonLiteral (text as written), strings strings.
 

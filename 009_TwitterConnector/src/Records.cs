@@ -136,6 +136,11 @@ namespace Twitter.Connector
                 attributes.Insert(at, new ItemAttribute(name, value));
         }
 
+        public void Set(string name, string value)
+        {
+            eP(name, value);
+        }
+
         public void SetValue(string name, string value)
         {
             eP(name, value);

@@ -61,6 +61,7 @@ namespace Twitter.Connector
         public int Status() { return status; }
 
         public void AddListener(object value) { listener = value; }
+        internal object Listener() { return listener; }
 
         public void Interrupt() { interrupted = true; }
     }
@@ -216,6 +217,12 @@ namespace Twitter.Connector
                 builder.SetStatus((int)response.StatusCode);
                 foreach (string name in response.Headers.AllKeys)
                     builder.Headers().E(name.ToLowerInvariant(), response.Headers[name]);
+                IStreamListener listener = builder.Listener() as IStreamListener;
+                if (listener != null && (int)response.StatusCode < 400)
+                {
+                    Stream(response, builder, listener);
+                    return "";
+                }
                 string text;
                 using (StreamReader reader = new StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8))
                     text = reader.ReadToEnd();
@@ -230,6 +237,43 @@ namespace Twitter.Connector
                         StringHelper.Ry(error) ? (int)response.StatusCode + " " + response.StatusDescription : error);
                 }
                 return text;
+            }
+        }
+
+        /// <summary>
+        /// Hands a streamed answer to its listener: the headers, then line by line (with its line
+        /// end) until the answer ends or the request is interrupted.
+        /// </summary>
+        private static void Stream(HttpWebResponse response, RequestBuilder builder, IStreamListener listener)
+        {
+            foreach (string name in response.Headers.AllKeys)
+                listener.OnHeader(name, response.Headers[name]);
+            long position = 0;
+            try
+            {
+                using (Stream input = response.GetResponseStream())
+                {
+                    MemoryStream line = new MemoryStream();
+                    int b;
+                    while (!builder.IsInterrupted() && (b = input.ReadByte()) >= 0)
+                    {
+                        line.WriteByte((byte)b);
+                        if (b != '\n')
+                            continue;
+                        byte[] data = line.ToArray();
+                        line.SetLength(0);
+                        listener.OnDataReceived(1, position, data.Length, data);
+                        position += data.Length;
+                    }
+                    if (line.Length > 0 && !builder.IsInterrupted())
+                        listener.OnDataReceived(1, position, (int)line.Length, line.ToArray());
+                }
+            }
+            finally
+            {
+                IStreamEvents events = listener as IStreamEvents;
+                if (events != null)
+                    events.OnCloseRequested(1);
             }
         }
 
