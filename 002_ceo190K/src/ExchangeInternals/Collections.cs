@@ -12,6 +12,19 @@ namespace ceo190K {
 		public INb(IEnumerable<T> items) : base(items) { }
 		public T FP(int index) { return this[index]; }
 		public int f() { return Count; }
+		/// <summary>The entries as an array of the given element type.</summary>
+		public T[] m(Type elementType) { return ToArray(); }
+	}
+
+	/// <summary>
+	/// The part's untyped list over an ArrayList: u counts, m and B read an entry.
+	/// </summary>
+	internal class IOH : ArrayList {
+		public IOH() { }
+		public IOH(ICollection items) : base(items) { }
+		public int u() { return Count; }
+		public object m(int index) { return this[index]; }
+		public object B(int index) { return this[index]; }
 	}
 
 	/// <summary>

@@ -101,6 +101,7 @@ namespace ceo190K {
 		private readonly IrX input;
 		private readonly HV sink;
 		private readonly List<IrX> published = new List<IrX>();
+		private readonly Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 		private IrX current;
 
 		public IKd(IrX input) : this(input, null) { }
@@ -116,6 +117,14 @@ namespace ceo190K {
 		}
 		public int ni(string name) {
 			return input.ns(name);
+		}
+		/// <summary>An object the caller put into the context, such as "connection" or "query".</summary>
+		public object nn(string name) {
+			object value;
+			return objects.TryGetValue(name, out value) ? value : null;
+		}
+		public void Put(string name, object value) {
+			objects[name] = value;
 		}
 		public string Un(string name, int index) {
 			return input.nX(name + "#" + (index + 1));
@@ -139,15 +148,23 @@ namespace ceo190K {
 				published.Add(item);
 			}
 		}
+		/// <summary>A context for a nested operation; it sees the same objects.</summary>
+		private IKd Child(IrX operationInput, HV operationSink) {
+			IKd child = new IKd(operationInput, operationSink);
+			foreach (KeyValuePair<string, object> entry in objects) {
+				child.objects[entry.Key] = entry.Value;
+			}
+			return child;
+		}
 		/// <summary>The items published so far when there is no sink.</summary>
 		public IrX[] Published() {
 			return published.ToArray();
 		}
 		public void ci(IW operation, IrX operationInput, HV operationSink) {
-			operation.R(new IKd(operationInput, operationSink));
+			operation.R(Child(operationInput, operationSink));
 		}
 		public IrX[] Ug(IW operation, IrX operationInput) {
-			IKd child = new IKd(operationInput);
+			IKd child = Child(operationInput, null);
 			operation.R(child);
 			return child.Published();
 		}
@@ -155,5 +172,49 @@ namespace ceo190K {
 
 	/// <summary>A published item; D gives its response view.</summary>
 	internal class IrH : IrX {
+		public IKq D() {
+			return new IKq(this);
+		}
+	}
+
+	/// <summary>
+	/// The response view of an item: Q reads a value, yc sets one, x counts the values of a name
+	/// (name or name#1..n), u lists the names that match a '*' pattern or else the values of a name.
+	/// </summary>
+	internal class IKq {
+		private readonly IrX item;
+
+		public IKq(IrX item) {
+			this.item = item;
+		}
+		public string Q(string name) {
+			return item.nX(name);
+		}
+		public void yc(string name, string value) {
+			item.yc(name, value);
+		}
+		public int x(string name) {
+			int count = item.ns(name);
+			return count > 0 ? count : (item.Has(name) ? 1 : 0);
+		}
+		public IOH u(string pattern) {
+			IOH found = new IOH();
+			if (pattern.IndexOf('*') >= 0) {
+				foreach (string name in item.nJ(pattern)) {
+					if (name.IndexOf('#') < 0) {
+						found.Add(name);
+					}
+				}
+				return found;
+			}
+			int count = item.ns(pattern);
+			if (count == 0 && item.Has(pattern)) {
+				found.Add(item.nX(pattern));
+			}
+			for (int i = 1; i <= count; i++) {
+				found.Add(item.nX(pattern + "#" + i));
+			}
+			return found;
+		}
 	}
 }

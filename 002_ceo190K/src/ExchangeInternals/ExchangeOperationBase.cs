@@ -1,0 +1,114 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>
+	/// The base of the Exchange procedures (SELECT, ADD, UPDATE, DELETE, ...). B reads what the
+	/// procedure runs on from its context: the data connection ("connection"), the parsed query
+	/// ("query"), its table and the table's columns; r is the input handed to the EWS operation,
+	/// a copy of the context's input, and e collects the responses the operation returns.
+	/// </summary>
+	internal class gIA {
+		protected internal IKd w;
+		protected internal IDataConnection y;
+		protected internal SqlParser O;
+		protected internal string c = "";
+		protected internal CP djh = new CP();
+		protected internal gId U;
+		protected internal IrX r;
+		protected internal IOH e = new IOH();
+		/// <summary>The read-only columns of the table, which updates leave out.</summary>
+		protected internal string[] P = new string[0];
+
+		protected internal void B(IKd context, bool hasTable) {
+			w = context;
+			y = (IDataConnection)context.nn("connection");
+			O = (SqlParser)context.nn("query");
+			r = context.qJ();
+			AL.OW(context.qa(), r, true);
+			if (!hasTable || O == null) {
+				return;
+			}
+			SqlStatement statement = O.GetStatement();
+			c = statement.GetTableName();
+			djh = new CP(y.GetColumns(null, null, c));
+			List<string> readOnly = new List<string>();
+			foreach (ColumnInfo column in djh.A()) {
+				if (column.GetIsReadonly()) {
+					readOnly.Add(column.GetColumnName());
+				}
+			}
+			P = readOnly.ToArray();
+			U = new gId(statement, djh, O.GetStatementType(), false);
+		}
+
+		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
+		public static string N(string table) {
+			return new gVz().A(table);
+		}
+
+		/// <summary>The position of a name in a list, case ignored; -1 when absent.</summary>
+		public static int m(string[] names, string name) {
+			for (int i = 0; i < names.Length; i++) {
+				if (ItW.I(names[i], name)) {
+					return i;
+				}
+			}
+			return -1;
+		}
+
+		/// <summary>
+		/// The data type name a column is sent with: "edm.datetime" and "edm.time" for dates and
+		/// times, else the column's own type name ("string", "bool", "int", "aggregate").
+		/// </summary>
+		public static string G(ColumnInfo column) {
+			switch (column.GetDataType()) {
+				case ColumnInfo.DATA_TYPE_TIMESTAMP:
+				case ColumnInfo.DATA_TYPE_DATE:
+					return "edm.datetime";
+				case ColumnInfo.DATA_TYPE_TIME:
+					return "edm.time";
+				default:
+					return AL.tN(column.GetDataTypeName(), "");
+			}
+		}
+
+		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
+		protected internal string x(string table, string filter) {
+			IrX request = w.qJ();
+			AL.OW(r, request, true);
+			request.yc("foldername", table.ToLower());
+			request.yc("select", "itemid");
+			request.yc("filter", filter ?? "");
+			List<string> ids = new List<string>();
+			foreach (IrX item in w.Ug(new ggA(), request)) {
+				foreach (string name in item.nO()) {
+					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.fM(item.nX(name))) {
+						ids.Add(item.nX(name));
+					}
+				}
+			}
+			return string.Join(",", ids.ToArray());
+		}
+
+		/// <summary>The change key of one item, read with GetItem.</summary>
+		protected internal string j(string table, string itemId) {
+			IrX request = w.qJ();
+			AL.OW(r, request, true);
+			request.yc("foldername", table.ToLower());
+			request.yc("itemid", itemId);
+			request.yc("select", "ChangeKey");
+			request.yh("fieldname#", "ChangeKey");
+			request.yh("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
+			request.yh("fielduri#", "item:ItemId");
+			request.yh("fieldindex#", "");
+			foreach (IrX item in w.Ug(new ggW(), request)) {
+				if (!AL.fM(item.nX("ews:ChangeKey"))) {
+					return item.nX("ews:ChangeKey");
+				}
+			}
+			throw new bA("ExchangeError", "The item [" + itemId + "] was not found.");
+		}
+	}
+}

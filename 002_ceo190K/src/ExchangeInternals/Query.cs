@@ -1,0 +1,118 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>The base of the part's translators from a parsed statement to a service request.</summary>
+	internal abstract class md {
+	}
+
+	/// <summary>A text slot filled by a helper: Ut reads it.</summary>
+	internal sealed class Xu {
+		internal string value = "";
+
+		public string Ut() {
+			return value;
+		}
+	}
+
+	/// <summary>Name comparison used when matching column names.</summary>
+	internal static class VVr {
+		/// <summary>Whether two identifiers name the same thing: case is ignored, and so are enclosing brackets or quotes.</summary>
+		public static bool VH(string a, string b) {
+			return string.Equals(Plain(a), Plain(b), StringComparison.OrdinalIgnoreCase);
+		}
+
+		private static string Plain(string name) {
+			if (name != null && name.Length > 1 && (name[0] == '[' || name[0] == '"' || name[0] == '`')) {
+				return name.Substring(1, name.Length - 2);
+			}
+			return name;
+		}
+	}
+
+	/// <summary>
+	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
+	/// </summary>
+	internal class CP {
+		private readonly ColumnInfo[] columns;
+
+		public CP() : this(new ColumnInfo[0]) { }
+
+		public CP(ColumnInfo[] columns) {
+			this.columns = columns ?? new ColumnInfo[0];
+		}
+
+		public ColumnInfo[] A() {
+			return columns;
+		}
+
+		public ColumnInfo r(string name) {
+			foreach (ColumnInfo column in columns) {
+				if (VVr.VH(column.GetColumnName(), name)) {
+					return column;
+				}
+			}
+			return null;
+		}
+	}
+
+	/// <summary>Helpers over the parsed statement and the table metadata.</summary>
+	internal static class ms {
+		/// <summary>
+		/// Reads the column name and the compared value of one criteria into column and value. The
+		/// column may stand on either side; an IN list gives its values joined by "||". False when
+		/// the criteria does not compare a column with values.
+		/// </summary>
+		public static bool l(SqlCriteria criteria, Xu column, Xu value, CP cache, ComparisonType comparison, string dateFormat) {
+			SqlExpression left = criteria.GetLeft();
+			SqlExpression right = criteria.GetRight();
+			if (!(left is SqlColumn) && right is SqlColumn) {
+				SqlExpression swap = left;
+				left = right;
+				right = swap;
+			}
+			SqlColumn sqlColumn = left as SqlColumn;
+			if (sqlColumn == null || right == null) {
+				return false;
+			}
+			string name = sqlColumn.GetColumnName();
+			ColumnInfo info = cache == null ? null : cache.r(name);
+			column.value = info != null ? info.GetColumnName() : name;
+
+			SqlExpressionList list = right as SqlExpressionList;
+			if (list != null) {
+				List<string> values = new List<string>();
+				foreach (SqlExpression item in list.GetExprList()) {
+					if (!item.IsEvaluatable()) {
+						return false;
+					}
+					values.Add(Text(item.Evaluate(), dateFormat));
+				}
+				value.value = string.Join("||", values.ToArray());
+				return true;
+			}
+			if (!right.IsEvaluatable()) {
+				return false;
+			}
+			value.value = Text(right.Evaluate(), dateFormat);
+			return true;
+		}
+
+		private static string Text(SqlValue value, string dateFormat) {
+			if (value == null || value.IsNull()) {
+				return "";
+			}
+			return AL.fM(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
+		}
+
+		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
+		public static ColumnInfo A(string name, CP cache) {
+			ColumnInfo column = cache.r(name);
+			if (column == null) {
+				throw new bA("ExchangeError", "Unknown column [" + name + "].");
+			}
+			return column;
+		}
+	}
+}
