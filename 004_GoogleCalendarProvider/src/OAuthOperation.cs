@@ -2,7 +2,7 @@ using EvdeFen.Sql;
 using System;
 namespace GoogleCalendarProvider {
 	internal class OAuthOperation : OperationBase, Document, IResultHandler {
-		public void MapAuthResponse(HttpHeaderSet record)
+		public void HandleRecord(HttpHeaderSet record)
         {
 			bool flag = !ConnectionStringUtil.md(record.bb("authtoken"));
 			if (flag) {
@@ -31,7 +31,7 @@ namespace GoogleCalendarProvider {
 			string result = "";
 			return result;
 		}
-		public void PrepareAuthRequest(HttpClientHelper context)
+		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
 			string text = context.dC("operation");

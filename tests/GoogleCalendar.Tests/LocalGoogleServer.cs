@@ -26,6 +26,7 @@ namespace GoogleCalendar.Tests
         public readonly List<string> Requests = new List<string>();
         public readonly List<string> Targets = new List<string>();
         public readonly List<string> Authorizations = new List<string>();
+        public readonly List<string> Bodies = new List<string>();
 
         public LocalGoogleServer(Func<string, string> respond)
         {
@@ -67,9 +68,17 @@ namespace GoogleCalendar.Tests
                 List<string> head = ReadHead(tls);
                 string target = head[0].Split(' ')[1];
                 Requests.Add(head[0].Split(' ')[0] + " " + target);
+                int length = 0;
                 foreach (string line in head)
+                {
                     if (line.StartsWith("Authorization:", StringComparison.OrdinalIgnoreCase))
                         Authorizations.Add(line.Substring("Authorization:".Length).Trim());
+                    if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase))
+                        length = int.Parse(line.Substring("Content-Length:".Length).Trim());
+                }
+                byte[] posted = new byte[length];
+                for (int read = 0; read < length; ) read += tls.Read(posted, read, length - read);
+                Bodies.Add(Encoding.UTF8.GetString(posted));
                 string body = respond(target);
                 byte[] bytes = Encoding.UTF8.GetBytes(body ?? "{\"error\":\"not found\"}");
                 string status = body == null ? "404 Not Found" : "200 OK";

@@ -10,5 +10,7 @@ namespace GoogleCalendarProvider {
 		public KeywordException(string code, string message) : base(message) { this.code = code; }
 		public KeywordException(string code, string message, Exception inner) : base(message, inner) { this.code = code; }
 		public string Code { get { return code; } }
+		/// <summary>The message.</summary>
+		public string w() { return Message; }
 	}
 }

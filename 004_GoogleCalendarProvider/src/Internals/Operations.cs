@@ -42,9 +42,12 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>
-	/// The context an operation runs in: its input record (the request settings), the row it is
-	/// filling, and where a finished row goes: to the handler given with executeDocument, else to
-	/// the context that started it, else to this context's own list of rows.
+	/// The context an operation runs in: its input record (the request settings), the row being
+	/// filled, and where a finished row goes. An operation started with executeDocument fills the
+	/// row of the context that started it; with a handler, each finished row is handed to the
+	/// handler as that context's current row (the handler may change it and push it, or keep it),
+	/// else the row goes to the starting context's rows. A context started by nobody keeps its
+	/// rows in its own list.
 	/// </summary>
 	internal class HttpClientHelper {
 		private HttpHeaderSet input;
@@ -71,22 +74,23 @@ namespace GoogleCalendarProvider {
 		public int getValueCount(string name) { return input.getValueCount(name); }
 
 		/// <summary>The row being filled.</summary>
-		public HttpHeaderSet getTableRow() { return tableRow; }
-		public void addColumn(string name, string value) { tableRow.setValue(name, value); }
-		public void setTableRow(HttpHeaderSet row) { tableRow = row; }
+		public HttpHeaderSet getTableRow() { return parent != null ? parent.getTableRow() : tableRow; }
+		public void setTableRow(HttpHeaderSet row) { if (parent != null) parent.setTableRow(row); else tableRow = row; }
+		public void addColumn(string name, string value) { getTableRow().setValue(name, value); }
 		public HttpHeaderSet newRow() { return new HttpHeaderSet(); }
 
 		/// <summary>Hands the row on and starts a new one.</summary>
 		public void next() {
-			HttpHeaderSet row = tableRow;
-			tableRow = new HttpHeaderSet();
-			Push(row);
-		}
-
-		private void Push(HttpHeaderSet row) {
-			if (handler != null) handler.HandleRecord(row);
-			else if (parent != null) parent.Push(row);
-			else rows.Add(row);
+			HttpHeaderSet row = getTableRow();
+			if (handler != null) {
+				handler.HandleRecord(row);
+				if (getTableRow() == row) setTableRow(new HttpHeaderSet());
+			} else if (parent != null) {
+				parent.next();
+			} else {
+				tableRow = new HttpHeaderSet();
+				rows.Add(row);
+			}
 		}
 
 		/// <summary>The rows this context kept.</summary>

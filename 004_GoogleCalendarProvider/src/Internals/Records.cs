@@ -12,7 +12,6 @@ namespace GoogleCalendarProvider {
 	internal class HttpHeaderSet {
 		private ObjectDictionary columnMap = new ObjectDictionary();
 		private CallbackList values = new CallbackList();
-		private string selector;
 		private bool ignoreCase = true;
 
 		public HttpHeaderSet() { }
@@ -105,8 +104,15 @@ namespace GoogleCalendarProvider {
 		public CallbackList getValues() { return values; }
 		public void setValues(CallbackList list) { values = list ?? new CallbackList(); }
 		public void setIgnoreCase(bool value) { ignoreCase = value; }
-		public void setSelector(string value) { selector = value; }
-		public string getSelector() { return selector; }
+		/// <summary>Drops the named value, or every value for "*".</summary>
+		public void setSelector(string value) {
+			if (value == "*") {
+				columnMap = new ObjectDictionary();
+				values = new CallbackList();
+			} else if (value != null) {
+				remove(value);
+			}
+		}
 
 		/// <summary>A copy of the record that shares no list with it.</summary>
 		public HttpHeaderSet copy() {
@@ -114,7 +120,6 @@ namespace GoogleCalendarProvider {
 			foreach (string n in getNames()) {
 				for (int i = 0; i < getValueCount(n); i++) r.addValue(n, getValue(n, i));
 			}
-			r.selector = selector;
 			return r;
 		}
 
