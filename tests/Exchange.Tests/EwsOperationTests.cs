@@ -55,5 +55,25 @@ namespace Exchange.Tests {
 				Assert.Contains("The folder was not found.", ex.Message);
 			}
 		}
+	
+		[Fact]
+		public void SendItemSavesACopyAndReturnsTheResponseClass() {
+			string reply = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>" +
+				"<m:SendItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages>" +
+				"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
+				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
+			using (LocalEws ews = new LocalEws(request => reply)) {
+				IrX input = Input(ews.Url);
+				input.yh("itemid", "AAA1");
+				input.yh("itemchangekey", "CK1");
+				IrX[] rows = new IKd(new IrX()).Ug(new ExchangeSendItem(), input);
+
+				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);
+				Assert.Contains("<t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\" />", ews.LastRequest);
+				Assert.Contains("<t:DistinguishedFolderId Id=\"sentitems\"/>", ews.LastRequest);
+				Assert.Equal("Success", rows[0].nX("ews:ResponseClass"));
+				Assert.Equal("NoError", rows[0].nX("ews:ResponseCode"));
+			}
+		}
 	}
 }

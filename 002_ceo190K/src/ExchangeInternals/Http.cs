@@ -215,7 +215,7 @@ namespace ceo190K {
 
 	/// <summary>Builds coded errors from a format and its arguments.</summary>
 	internal static class Vz {
-		public static bA j(string code, string format, object[] args) {
+		public static bA j(string code, string format, params object[] args) {
 			return new bA(code, string.Format(CultureInfo.InvariantCulture, format, args));
 		}
 	}

@@ -1,49 +1,48 @@
 using System;
-using System.Shared;
 using System.Data;
 using System.IO;
 using System.Xml.XPath;
 using System.Xml.Xsl;
 using System.Linq;
 
-namespace evdefen.exchange {
+namespace ceo190K {
   /// <summary>
   /// Sends an existing item through the EWS SendItem operation and, unless told otherwise, saves a
   /// copy to a folder; the response class, code and text become the output row.
   /// </summary>
-  class ExchangeSendItem : ExchangeBase, IExchangeOperation {
+  class ExchangeSendItem : gVz, IW {
 
     /// <summary>
     /// Builds the SOAP request, sends it and parses the reply; a SOAP fault in the reply is turned
     /// into an ExchangeException before being wrapped in a TDSException.
     /// </summary>
-    public void Request(evdefen.tds.TDSRequest mirorel) {
-      this.mirorel = mirorel;
-      Logger log = new Logger(mirorel);
-      log.StartTimer("ews");
+    public void R(IKd mirorel) {
+      O = mirorel;
+      gg log = new gg(mirorel);
+      log.o("ews");
 
-      MarkupType responseSchema = new MarkupType();
-      SetConfigurationValues();
+      IOj responseSchema = new IOj();
+      H();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
-      if (Util.IsMACOS()) {
-        Util.SetHTTPSPolicy(mirorel, null);
-        base.connection.SetConfiguration("UsePlatformHTTPClient=true");
+      if (AL.x()) {
+        AL.mz(mirorel, null);
+        base.m.xT("UsePlatformHTTPClient=true");
       }
 
       // Exchange_Online is sent as Exchange2013_SP1 because the RequestServerVersion header needs
       // a schema version; any other platform value is passed through as given.
-      string exchangeVersion = mirorel.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.GetInput("platform");
+      string exchangeVersion = mirorel.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.nU("platform");
 
-      string impersonation = GetImpersonation(mirorel.GetInput("ImpersonationUser"), mirorel.GetInput("ImpersonationType"));
+      string impersonation = Y(mirorel.nU("ImpersonationUser"), mirorel.nU("ImpersonationType"));
 
       // Saving defaults to true when the input is absent, so callers must pass false to send
       // without keeping a copy.
-      bool saveItemToFolder = Util.ToBoolean(mirorel.GetInput("saveItemToFolder"), true);
+      bool saveItemToFolder = AL.tH(mirorel.nU("saveItemToFolder"), true);
       string savedItemFolder = "";
       if (saveItemToFolder) {
         // An empty folder input falls back to SentItems.
-        string folder = Util.ValueOrDefault(mirorel.GetInput("saveditemfolder"), "SentItems");
+        string folder = AL.tN(mirorel.nU("saveditemfolder"), "SentItems");
         string checkFolder = folder.ToLower();
 
         // The three lookups accept the name whole, as the last entry or as the first entry, so
@@ -59,64 +58,64 @@ namespace evdefen.exchange {
         }
         // With saving off this stays empty, so the SavedItemFolderId element is left out of the
         // request.
-        savedItemFolder = string.Format(SAVED_ITEM_FOLDER, GetFolderId(folder, isWellKnownFolder, mirorel.GetInput("platform")));
+        savedItemFolder = string.Format(SAVED_ITEM_FOLDER, C(folder, isWellKnownFolder, mirorel.nU("platform")));
       }
 
-      string itemId = mirorel.GetInput("itemid");
-      string itemChangeKey = mirorel.GetInput("itemchangekey");
+      string itemId = mirorel.nU("itemid");
+      string itemChangeKey = mirorel.nU("itemchangekey");
 
-      EWSRequest xtw = new EWSRequest(connection);
+      IN xtw = new IN(m);
       // Version, item id and change key are escaped because they go inside XML attributes; the
       // folder block and impersonation header are inserted as given.
-      xtw.Write(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
+      xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
 
       string xml = "";
       try {
         // The parsed body is kept in xml so the catch block can still look for a SOAP fault if a
         // later step throws.
-        xml = new EWSResponseReader().Read(xtw);
-        string tempDirty = xtw.GetResponse();
+        xml = new Ir().m(xtw);
+        string tempDirty = xtw.M();
 
         // A reply that does not mention "xml" anywhere, such as an HTML error page, is rejected as
         // a 500 error instead of being parsed.
         if (tempDirty.ToLower().Contains("xml")) {
-          log.LogResponse(tempDirty);
+          log.V(tempDirty);
         } else {
-          throw ErrorFactory.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
-        responseSchema.AddAttribute(itemBase + "@ResponseClass", "ResponseClass");
-        responseSchema.AddAttribute(itemBase + "/ResponseCode", "ResponseCode");
-        responseSchema.AddAttribute(itemBase + "/MessageText", "MessageText");
+        responseSchema.j(itemBase + "@ResponseClass", "ResponseClass");
+        responseSchema.j(itemBase + "/ResponseCode", "ResponseCode");
+        responseSchema.j(itemBase + "/MessageText", "MessageText");
 
-        log.SetItemSchema(responseSchema, itemBase, false);
+        log.P(responseSchema, itemBase, false);
 
-        log.ParseData(xml);
-        log.CloseLog();
+        log.m(xml);
+        log.I();
 
         return;
       }
       catch (Exception ex1) {
         // Only a reply holding a SOAP fault is rewritten; any other failure, including a
         // fault-free error reply, keeps its exception.
-        if (!Util.IsEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.AddAttribute("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.AddAttribute("/Envelope/Body/Fault/faultstring", "MessageText");
+        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
+          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
 
           // The timer is restarted with an empty name before the fault is parsed.
-          log.StartTimer("");
-          log.SetItemSchema(responseSchema, "/Envelope/Body/Fault", false);
-          log.ParseData(xml);
-          RecordList<Record> dr = log.GetData();
+          log.o("");
+          log.P(responseSchema, "/Envelope/Body/Fault", false);
+          log.m(xml);
+          INb<IrX> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
-          ex1 = new ExchangeException("ExchangeError [" + dr.Get(0).GetValue("ResponseCode") + "]", dr.Get(0).GetValue("MessageText"));
+          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new tds.TDSException(ex1);
+        throw new Ab(ex1);
       }
       finally {
         // The request is closed on every path, including success and rethrow.
-        xtw.Close();
+        xtw.r();
       }
     }
     #region SOAP
@@ -132,7 +131,7 @@ namespace evdefen.exchange {
     private const string SOAP = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" \r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" \r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\" \r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" >\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:SendItem SaveItemToFolder=\"{1}\">\r\n      <m:ItemIds>\r\n        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />\r\n      </m:ItemIds>\r\n{4}    </m:SendItem>\r\n  </soap:Body>\r\n</soap:Envelope>";
     private static string itemBase = "/Envelope/Body/SendItemResponse/ResponseMessages/SendItemResponseMessage";
     #endregion
-    public string GetTable() {
+    public string c() {
       string rstream = MIROREL();
       return rstream;
     }
@@ -143,7 +142,7 @@ namespace evdefen.exchange {
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
-             + OAuth.GetInfoBlock("ews")
+             + bY.E("ews")
              + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />"
              + "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />"
              + "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />"

@@ -1,101 +1,100 @@
 using System;
-using System.Shared;
 using System.Data;
 using System.Xml.Xsl;
 using System.IO;
 using System.Xml.XPath;
 using System.Linq;
 
-namespace evdefen.exchange {
+namespace ceo190K {
   /// <summary>
   /// Changes properties of one folder through EWS UpdateFolder and returns the new folder id and
   /// change key.
   /// </summary>
-  class ExchangeUpdateFolder : ExchangeBase, IExchangeOperation {
+  class ExchangeUpdateFolder : gVz, IW {
 
-    public void Request(evdefen.tds.TDSRequest mirorel) {
-      this.mirorel = mirorel;
-      Logger log = new Logger(mirorel);
-      log.StartTimer("ews");
+    public void R(IKd mirorel) {
+      O = mirorel;
+      gg log = new gg(mirorel);
+      log.o("ews");
 
-      MarkupType responseSchema = new MarkupType();
+      IOj responseSchema = new IOj();
 
-      SetConfigurationValues();
-      if (Util.IsMACOS()) {
-        Util.SetHTTPSPolicy(mirorel, null);
-        connection.SetConfiguration("UsePlatformHTTPClient=true");
+      H();
+      if (AL.x()) {
+        AL.mz(mirorel, null);
+        m.xT("UsePlatformHTTPClient=true");
       }
 
-      string folderName = mirorel.GetInput("foldername");
-      string parentFolderName = mirorel.GetInput("parentfoldername");
-      string folderId = mirorel.GetInput("folderid");
-      string folderChangeKey = mirorel.GetInput("folderchangekey");
+      string folderName = mirorel.nU("foldername");
+      string parentFolderName = mirorel.nU("parentfoldername");
+      string folderId = mirorel.nU("folderid");
+      string folderChangeKey = mirorel.nU("folderchangekey");
       // Exchange_Online is sent as Exchange2013_SP1; any other platform value is passed through as
       // given.
-      string exchangeVersion = mirorel.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.GetInput("platform");
+      string exchangeVersion = mirorel.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.nU("platform");
 
-      string impersonation = GetImpersonation(mirorel.GetInput("ImpersonationUser"), mirorel.GetInput("ImpersonationType"));
+      string impersonation = Y(mirorel.nU("ImpersonationUser"), mirorel.nU("ImpersonationType"));
 
       string updateFields = GenerateUpdateFields(folderName);
       string conflictResolution = ConflictResolution(folderName);
-      EWSRequest xtw = new EWSRequest(connection);
+      IN xtw = new IN(m);
       // Version, folder id and change key are escaped for the XML attributes; the update block is
       // built by XPathBuilder and the impersonation header is inserted as given.
-      xtw.Write(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
+      xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
 
       string xml = "";
       try {
-        xml = new EWSResponseReader().Read(xtw);
-        string tempDirty = xtw.GetResponse();
+        xml = new Ir().m(xtw);
+        string tempDirty = xtw.M();
 
         if (tempDirty.ToLower().Contains("xml")) {
-          log.LogResponse(tempDirty);
+          log.V(tempDirty);
         } else {
-          throw ErrorFactory.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
         // response message's code and text are thrown.
         if (xml.IndexOf("NoError") < 0) {
-          responseSchema.AddAttribute("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
-          responseSchema.AddAttribute("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
+          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
+          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
 
           // The timer is restarted with an empty name before the error message is parsed.
-          log.StartTimer("");
-          log.SetItemSchema(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
-          log.ParseData(xml);
-          RecordList<Record> dr = log.GetData();
-          throw new ExchangeException("ExchangeError [" + dr.Get(0).GetValue("ResponseCode") + "]", dr.Get(0).GetValue("MessageText"));
+          log.o("");
+          log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
+          log.m(xml);
+          INb<IrX> dr = log.Y();
+          throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
         // For example, with "Folder" this gives .../Folders/Folder/FolderId, whose Id and
         // ChangeKey attributes become the output columns.
         string folders = string.Format(GRID_BASE, "Folder");
-        responseSchema.AddAttribute(folders + "@Id", "FolderId");
-        responseSchema.AddAttribute(folders + "@ChangeKey", "ChangeKey");
-        log.SetItemSchema(responseSchema, folders, false);
-        log.ParseData(xml);
+        responseSchema.j(folders + "@Id", "FolderId");
+        responseSchema.j(folders + "@ChangeKey", "ChangeKey");
+        log.P(responseSchema, folders, false);
+        log.m(xml);
 
-        log.CloseLog();
+        log.I();
       }
       catch (Exception ex1) {
         // Only a SOAP fault reply is rewritten here; the ExchangeException thrown above is wrapped
         // unchanged.
-        if (!Util.IsEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.AddAttribute("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.AddAttribute("/Envelope/Body/Fault/faultstring", "MessageText");
+        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
+          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
 
-          log.StartTimer("");
-          log.SetItemSchema(responseSchema, "/Envelope/Body/Fault", false);
-          log.ParseData(xml);
-          RecordList<Record> dr = log.GetData();
-          ex1 = new ExchangeException("ExchangeError [" + dr.Get(0).GetValue("ResponseCode") + "]", dr.Get(0).GetValue("MessageText"));
+          log.o("");
+          log.P(responseSchema, "/Envelope/Body/Fault", false);
+          log.m(xml);
+          INb<IrX> dr = log.Y();
+          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new tds.TDSException(ex1);
+        throw new Ab(ex1);
       }
       finally {
         // The request is closed on every path.
-        xtw.Close();
+        xtw.r();
       }
     }
 
@@ -113,36 +112,36 @@ namespace evdefen.exchange {
     /// position belong together.
     /// </summary>
     private string GenerateUpdateFields(string folderName) {
-      XPathBuilder sb = new XPathBuilder();
-      sb.SetFormatted(false);
-      string updateTag = GetFolderTag(folderName);
+      gA sb = new gA();
+      sb.H(false);
+      string updateTag = N(folderName);
 
       int x = 0;
       // The loop stops at the number of fieldname entries, so other field inputs at higher
       // positions are never read.
-      while (x < mirorel.FieldCountInClause("fieldname")) {
+      while (x < O.ni("fieldname")) {
         string updateField = "t:SetFolderField[" + x + "]";
         string urifield = "";
         string keyattr = "";
-        string fieldIndex = mirorel.Input("fieldotherindex", x);
-        string fieldXpath = mirorel.Input("fieldotherxpath", x);
-        string fieldUri = mirorel.Input("fieldotheruri", x);
-        string fieldValue = mirorel.Input("fieldvalue", x);
-        string fieldName = mirorel.Input("fieldname", x);
+        string fieldIndex = O.Un("fieldotherindex", x);
+        string fieldXpath = O.Un("fieldotherxpath", x);
+        string fieldUri = O.Un("fieldotheruri", x);
+        string fieldValue = O.Un("fieldvalue", x);
+        string fieldName = O.Un("fieldname", x);
 
         // Recurrence_Type and Recurrence_Duration are skipped; this is a substring test, so any
         // name that is part of that text, such as "Type" or an empty name, is skipped too.
         if (!"Recurrence_Type,Recurrence_Duration".Contains(fieldName)) {
           // A field with an index is written as IndexedFieldURI carrying both the URI and the
           // index; a field without one is written as a plain FieldURI.
-          if (Util.IsEmpty(fieldIndex)) {
+          if (AL.fM(fieldIndex)) {
             urifield = updateField + "/t:FieldURI@FieldURI";
-            sb.AppendData(urifield, fieldUri);
+            sb.B(urifield, fieldUri);
           } else {
             urifield = updateField + "/t:IndexedFieldURI@FieldURI";
-            sb.AppendData(urifield, fieldUri);
+            sb.B(urifield, fieldUri);
             urifield = updateField + "/t:IndexedFieldURI@FieldIndex";
-            sb.AppendData(urifield, fieldIndex);
+            sb.B(urifield, fieldIndex);
           }
 
           urifield = updateField + "/" + updateTag;
@@ -153,8 +152,8 @@ namespace evdefen.exchange {
           }
 
           // A given XPath replaces the path built above, including any aggregate child.
-          if (!Util.IsEmpty(fieldXpath)) {
-            urifield = updateField + "/" + AddFieldXPath(updateTag, fieldXpath, fieldIndex);
+          if (!AL.fM(fieldXpath)) {
+            urifield = updateField + "/" + u(updateTag, fieldXpath, fieldIndex);
           }
           // One trailing slash is removed so the path does not end in an empty step.
           if (urifield.Substring(urifield.Length - 1).Equals("/")) {
@@ -170,19 +169,19 @@ namespace evdefen.exchange {
             keyattr = urifield.Substring(0, urifield.IndexOf("{key}"));
             urifield = urifield.Replace("{key}", "");
           } else if (urifield.Contains("{rec_type}")) {
-            urifield = urifield.Replace("{rec_type}", GetRecurrenceType());
+            urifield = urifield.Replace("{rec_type}", Y());
           } else if (urifield.Contains("{rec_dur}")) {
-            urifield = urifield.Replace("{rec_dur}", GetRecurrenceDuration());
+            urifield = urifield.Replace("{rec_dur}", Q());
           }
-          sb.AppendData(urifield, fieldValue);
+          sb.B(urifield, fieldValue);
 
           // An index also becomes the Key attribute, on the marked element if there is one and on
           // the value element otherwise.
-          if (!Util.IsEmpty(fieldIndex)) {
-            if (!Util.IsEmpty(keyattr)) {
-              sb.AppendData(keyattr + "@Key", fieldIndex);
+          if (!AL.fM(fieldIndex)) {
+            if (!AL.fM(keyattr)) {
+              sb.B(keyattr + "@Key", fieldIndex);
             } else {
-              sb.AppendData(urifield + "@Key", fieldIndex);
+              sb.B(urifield + "@Key", fieldIndex);
             }
           }
         }
@@ -208,7 +207,7 @@ namespace evdefen.exchange {
     }
     #endregion
 
-    public string GetTable() {
+    public string c() {
       string rstream = MIROREL();
       return rstream;
     }
@@ -218,7 +217,7 @@ namespace evdefen.exchange {
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
-             + OAuth.GetInfoBlock("ews")
+             + bY.E("ews")
              + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />"
              + "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />"
              + "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />"
