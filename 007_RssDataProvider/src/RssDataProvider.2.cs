@@ -354,7 +354,7 @@ info+="<output name='warning#' desc='The warnings of the specified XML reader or
 info+="</mirorel:info>";
 return info;
 }
-public void Open(ConfigSource source)
+public void Execute(ConfigSource source)
 {
 string uri=source.vI("uri");
 string text=source.vI("text");

@@ -817,7 +817,7 @@ namespace RssDataProvider {
             host.D(null);
         }
 
-        public virtual void WriteFrame(int channel, long position, int flags, byte[] data) {
+        public virtual void OnDataChunk(int channel, long position, int flags, byte[] data) {
             base.m(channel, data, 0, data.Length);
         }
     }

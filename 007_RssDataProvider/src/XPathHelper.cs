@@ -844,7 +844,7 @@ namespace RssDataProvider
         public static void CopyConnectionOptions(ConfigSource a, ConfigReader b)
         {
             IStringExpander d = (IStringExpander)a.Ce("language.service");
-            ConfigReader e = d.Lookup("_connection");
+            ConfigReader e = (ConfigReader)d.Lookup("_connection");
             string[] g;
             int h;
             string i, j, k, l;

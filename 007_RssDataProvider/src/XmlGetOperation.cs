@@ -160,7 +160,7 @@ namespace RssDataProvider
 		{
 		}
 
-		public void ProcessRows(global::ItemList<ConfigReader> rows)
+		public void PushRows(global::ItemList<ConfigReader> rows)
 		{
 			RowEnumerator<ConfigReader> rowIt = rows.u();
 

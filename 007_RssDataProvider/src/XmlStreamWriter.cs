@@ -513,7 +513,7 @@ namespace RssDataProvider
                 if (!declaration.a())
                 {
                     declaration.E(true);
-                    this.WriteText("");
+                    this.WriteText(" xmlns");
                     if (declaration.M().Length > 0)
                     {
                         this.WriteText(":" + declaration.M());
@@ -648,7 +648,7 @@ namespace RssDataProvider
         {
             if (this.errorSink != null)
             {
-                this.errorSink.Ov(d, e);
+                this.errorSink.ReportStatus(d, e);
             }
         }
     }

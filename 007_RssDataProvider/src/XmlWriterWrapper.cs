@@ -103,7 +103,7 @@ namespace RssDataProvider
 		{
 			try
 			{
-				writer.WriteEvdeFen(text);
+				writer.WriteCData(text);
 			} catch (XmlWriterException e)
 			{
 				throw new XmlOperationException(e);

@@ -1,0 +1,252 @@
+// The part's string helpers, written from their callers. The files call the same helper class under
+// several names (StringUtil2, StringUtil, JsonText, StringHelper); the other names derive from it.
+namespace RssDataProvider
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Globalization;
+    using System.IO;
+    using System.Text;
+    using System.Text.RegularExpressions;
+
+    internal class StringUtil2
+    {
+        protected StringUtil2() { }
+
+        // --- empty checks and defaults ---
+        public static bool IsNullOrEmpty(string s) => string.IsNullOrEmpty(s);
+        public static bool XO(string s) => IsNullOrEmpty(s);
+        public static string IfEmpty(string s, string defaultValue) => IsNullOrEmpty(s) ? defaultValue : s;
+        public static string Cm(string s, string defaultValue) => IfEmpty(s, defaultValue);
+        /// <summary>Never null.</summary>
+        public static string XR(string s) => s ?? "";
+
+        // --- parsing ---
+        /// <summary>TRUE/FALSE (also YES/NO, 1/0, ON/OFF) in any case; empty gives the default; anything else throws.</summary>
+        public static bool ToBoolean(string s, bool defaultValue)
+        {
+            if (IsNullOrEmpty(s)) return defaultValue;
+            switch (s.Trim().ToUpperInvariant())
+            {
+                case "TRUE": case "YES": case "1": case "ON": return true;
+                case "FALSE": case "NO": case "0": case "OFF": return false;
+            }
+            throw new FormatException("Invalid boolean value: " + s);
+        }
+        public static bool CQ(string s, bool defaultValue) => ToBoolean(s, defaultValue);
+        public static bool Cn(string s, bool defaultValue) => ToBoolean(s, defaultValue);
+        public static bool ParseBoolean(string s, bool defaultValue) => ToBoolean(s, defaultValue);
+
+        /// <summary>An integer; empty gives the default.</summary>
+        public static int ToInt(string s, int defaultValue) => IsNullOrEmpty(s) ? defaultValue : int.Parse(s.Trim(), CultureInfo.InvariantCulture);
+        public static int Cv(string s, int defaultValue) => ToInt(s, defaultValue);
+        public static int Je(string s) => ToInt(s, 0);
+
+        /// <summary>Whether the text is a number.</summary>
+        public static bool AS(string s)
+        {
+            double d;
+            return !IsNullOrEmpty(s) && double.TryParse(s.Trim(), NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out d);
+        }
+        /// <summary>Whether the text is a whole number.</summary>
+        public static bool eK(string s)
+        {
+            long l;
+            return !IsNullOrEmpty(s) && long.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out l);
+        }
+
+        // --- formatting ---
+        public static string Xe(int i) => i.ToString(CultureInfo.InvariantCulture);
+        public static string Xm(bool b) => b ? "true" : "false";
+        /// <summary>A number as text, without a trailing ".0".</summary>
+        public static string XA(double d) => d.ToString("R", CultureInfo.InvariantCulture);
+        /// <summary>The message of an exception (its type when it has none).</summary>
+        public static string Ag(Exception e) => IsNullOrEmpty(e.Message) ? e.GetType().Name : e.Message;
+
+        // --- comparing ---
+        public static bool EqualsIgnoreCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+        public static bool P(string a, string b) => EqualsIgnoreCase(a, b);
+
+        // --- cutting and joining ---
+        /// <summary>The text from start up to (not including) end.</summary>
+        public static string D(string s, int start, int end) => s.Substring(start, end - start);
+        public static string Substring(string s, int start, int end) => D(s, start, end);
+        public static string Substring(string s, int start) => s.Substring(start);
+        public static string o(string s, int start) => s.Substring(start);
+        /// <summary>Trimmed text; with notNull, never null.</summary>
+        public static string HO(string s, bool notNull) => s == null ? (notNull ? "" : null) : s.Trim();
+        /// <summary>Never null.</summary>
+        public static string XF(string s) => s ?? "";
+        public static bool CG(string a, string b) => EqualsIgnoreCase(a, b);
+        public static bool b(string a, string b, bool ignoreCase) => ignoreCase ? EqualsIgnoreCase(a, b) : string.Equals(a, b);
+        public static string[] tO(string s, bool removeEmpty, string separator) => Split(s, removeEmpty, separator);
+        public static string tH(string s, string oldValue, string newValue) => s.Replace(oldValue, newValue);
+
+        /// <summary>Splits on a separator, dropping empty parts when asked.</summary>
+        public static string[] Split(string s, bool removeEmpty, string separator)
+        {
+            if (s == null) return new string[0];
+            return s.Split(new[] { separator }, removeEmpty ? StringSplitOptions.RemoveEmptyEntries : StringSplitOptions.None);
+        }
+        public static string[] tY(string s, bool removeEmpty, char separator) => Split(s, removeEmpty, separator.ToString());
+        public static string[] HC(string s, string separator) => Split(s, false, separator);
+
+        /// <summary>First letter upper case, the rest as it is.</summary>
+        public static string Capitalize(string s) => IsNullOrEmpty(s) ? s : char.ToUpperInvariant(s[0]) + s.Substring(1);
+
+        /// <summary>A sorted copy of the names.</summary>
+        public static string[] Ad(string[] names)
+        {
+            string[] copy = (string[])names.Clone();
+            Array.Sort(copy, StringComparer.Ordinal);
+            return copy;
+        }
+
+        /// <summary>
+        /// A name usable as an identifier: characters other than letters, digits and '_' become
+        /// '_', runs of them count once, and none stays at either end.
+        /// </summary>
+        public static string ToIdentifier(string s)
+        {
+            if (s == null) return null;
+            return Regex.Replace(s.Trim(), @"[^\p{L}\p{Nd}_]+", "_").Trim('_');
+        }
+
+        /// <summary>A column name from an element path: namespace and path separators become '_', '@' goes.</summary>
+        public static string XC(string s)
+        {
+            if (s == null) return null;
+            return Regex.Replace(s.Replace("@", ""), @"[^\p{L}\p{Nd}_]+", "_").Trim('_');
+        }
+
+        // --- maps ---
+        public static DictionaryCursor JX(global::ColumnMap map) => map.GetCursor();
+
+        /// <summary>The values whose names start with the prefix before '*', keyed by the rest of the name.</summary>
+        public static global::ColumnMap GetPrefixedValues(ConfigReader settings, string pattern)
+        {
+            string prefix = pattern.EndsWith("*") ? pattern.Substring(0, pattern.Length - 1) : pattern;
+            global::ColumnMap map = new global::ColumnMap();
+            foreach (string name in settings.GetNames())
+            {
+                if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && name.Length > prefix.Length)
+                {
+                    map.Q(name.Substring(prefix.Length), settings.Get(name));
+                }
+            }
+            return map;
+        }
+        /// <summary>Fills the values a row lacks from another row (the connection's).</summary>
+        public static void wC(ConfigReader target, ConfigReader source)
+        {
+            foreach (string name in source.GetNames())
+            {
+                if (IsNullOrEmpty(target.Get(name))) target.Jl(name, source.Get(name));
+            }
+        }
+        public static global::ColumnMap wO(ConfigReader settings, string pattern) => GetPrefixedValues(settings, pattern);
+
+        // --- bytes and encodings ---
+        public static string v(byte[] bytes, int offset, int count, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes, offset, count);
+        public static string DecodeBase64(string s) => Encoding.UTF8.GetString(Convert.FromBase64String(s));
+        public static string DecodeHtml(string s) => System.Net.WebUtility.HtmlDecode(s);
+        public static string DecodeXml(string s) => s.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", "\"").Replace("&apos;", "'").Replace("&amp;", "&");
+        public static string UrlEncode(string s) => Uri.EscapeDataString(s ?? "");
+        /// <summary>Percent-encoding as OAuth 1.0 signs it (RFC 3986 unreserved characters stay).</summary>
+        public static string EncodeOAuth(string s)
+        {
+            StringBuilder sb = new StringBuilder();
+            foreach (byte b in Encoding.UTF8.GetBytes(s ?? ""))
+            {
+                char c = (char)b;
+                if ((c >= 'A' && c <= 'Z') || (c >= 'a' && c <= 'z') || (c >= '0' && c <= '9') || c == '-' || c == '.' || c == '_' || c == '~') sb.Append(c);
+                else sb.Append('%').Append(((int)b).ToString("X2"));
+            }
+            return sb.ToString();
+        }
+
+        // --- locations ---
+        /// <summary>Checks that an http(s) address is well formed.</summary>
+        public static void CheckHttpProtocol(string url)
+        {
+            Uri u;
+            if (!Uri.TryCreate(url, UriKind.Absolute, out u)) throw new RequestException("Invalid URI: " + url);
+        }
+        /// <summary>A file:// address as a plain path.</summary>
+        public static string NormalizePath(string url)
+        {
+            if (url != null && url.StartsWith("file://", StringComparison.OrdinalIgnoreCase))
+            {
+                return new Uri(url).LocalPath;
+            }
+            return url;
+        }
+        /// <summary>A relative path is taken relative to the folder given; an absolute one stays.</summary>
+        public static string CombinePath(string folder, string path)
+        {
+            if (IsNullOrEmpty(folder) || Path.IsPathRooted(path)) return path;
+            return Path.Combine(folder, path);
+        }
+        public static StreamOpener GetStreamOpener(ConfigSource p) => new StreamOpener();
+        /// <summary>Opens a local file for writing (appending when asked).</summary>
+        public static OutputStream f(ConfigSource p, string path, bool append) => new OutputStream(new System.IO.FileStream(NormalizePath(path), append ? FileMode.Append : FileMode.Create, FileAccess.Write));
+        public static byte[] ReadAllBytes(ConfigSource p, string path) => File.ReadAllBytes(path);
+    }
+
+    /// <summary>The string helpers under another name.</summary>
+    internal class StringUtil : StringUtil2 { }
+
+    /// <summary>The string helpers under another name.</summary>
+    internal class JsonText : StringUtil2 { }
+
+    /// <summary>The string helpers under another name.</summary>
+    internal class StringHelper : StringUtil2 { }
+
+    /// <summary>Array copy.</summary>
+    internal static class ArrayUtil
+    {
+        /// <summary>The current time in milliseconds.</summary>
+        public static long L() => DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;
+        public static void S(Array source, int sourceIndex, Array target, int targetIndex, int length) => Array.Copy(source, sourceIndex, target, targetIndex, length);
+    }
+
+    /// <summary>SQL LIKE matching: '%' any run, '_' one character, case ignored.</summary>
+    internal static class TextComparer
+    {
+        public static bool u(string value, string pattern)
+        {
+            string regex = "^" + Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$";
+            return Regex.IsMatch(value, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        }
+    }
+
+    /// <summary>Opens a local file for reading ("r") or writing.</summary>
+    internal class StreamOpener
+    {
+        public object OpenLocation(string path, string mode, bool append)
+        {
+            System.IO.FileStream fs = mode == "r"
+                ? new System.IO.FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read)
+                : new System.IO.FileStream(path, append ? FileMode.Append : FileMode.Create, FileAccess.Write);
+            return new ResponseStream(fs);
+        }
+    }
+
+    /// <summary>A stream that reads or writes through to another.</summary>
+    internal class ResponseStream : Stream
+    {
+        private readonly Stream inner;
+        public ResponseStream(Stream inner) { this.inner = inner; }
+        public override bool CanRead => inner.CanRead;
+        public override bool CanSeek => inner.CanSeek;
+        public override bool CanWrite => inner.CanWrite;
+        public override long Length => inner.Length;
+        public override long Position { get => inner.Position; set => inner.Position = value; }
+        public override void Flush() => inner.Flush();
+        public override int Read(byte[] buffer, int offset, int count) => inner.Read(buffer, offset, count);
+        public override long Seek(long offset, SeekOrigin origin) => inner.Seek(offset, origin);
+        public override void SetLength(long value) => inner.SetLength(value);
+        public override void Write(byte[] buffer, int offset, int count) => inner.Write(buffer, offset, count);
+        public override void Close() { inner.Close(); base.Close(); }
+    }
+}

@@ -1,0 +1,334 @@
+// The part's XML reader core, written from its callers (XmlReaderWrapper in RssDataProvider.2.cs,
+// XPathHelper, XmlHandles, XmlStream): Nop loads a document (from a file or text), moves a
+// current position over it by position paths ("/[1]/", "[2]", "name[1]", ".."), and reports the
+// document's events to its owner. It works on System.Xml.
+namespace RssDataProvider
+{
+    using System;
+    using System.Collections;
+    using System.Text;
+    using System.Xml;
+
+    /// <summary>A document that can be read at a current position (XPathHelper's view of a reader).</summary>
+    internal interface XmlReaderHandle
+    {
+        /// <summary>The value of the current element's attribute of that name.</summary>
+        string UZ(string name);
+        /// <summary>The current element's text.</summary>
+        string UF();
+        /// <summary>The current position.</summary>
+        string Ud();
+        /// <summary>Moves the current position.</summary>
+        void US(string path);
+        /// <summary>Whether a path leads to an element.</summary>
+        bool UI(string path);
+        /// <summary>The current element's name.</summary>
+        string UR();
+        bool MatchesUri(string uri);
+        string GetCurrentBaseUri();
+        void SetCurrentBaseUri(string value);
+        string GetCurrentName();
+        void CloseDocument();
+    }
+
+    /// <summary>Receives the events of a read document (XmlStream).</summary>
+    internal interface NativeXmlSettings
+    {
+        void mv(string text);
+        void A(string ns, string nodeName, string qname, bool flatten);
+        void X(string ns, string nodeName, string qname, bool flatten);
+        void WO(string ns, string value);
+        void mB(string id);
+        void WA(int strSize, string str);
+        void WJ(string name, string[] values);
+        void mR(string msg);
+        void md(string msg);
+        void mF(string msg);
+        void Wl(string name, string systemid);
+        void mC(string cnt);
+    }
+
+    /// <summary>
+    /// The base of XmlReaderWrapper: the short names XPathHelper calls, on the wrapper's own
+    /// members.
+    /// </summary>
+    internal class XmlReaderBase
+    {
+        private XmlReaderWrapper Self => (XmlReaderWrapper)this;
+
+        public string UZ(string name)
+        {
+            for (int i = 0; i < Self.GetAttributeCount(); i++)
+            {
+                if (Self.GetAttributeName(i) == name) return Self.GetAttributeValue(i);
+            }
+            return null;
+        }
+        public string UF() => Self.GetCurrentValue();
+        public string Ud() => Self.GetCurrentBaseUri();
+        public void US(string path) => Self.SetCurrentBaseUri(path);
+        public bool UI(string path) => Self.HasFeature(path);
+        public string UR() => Self.GetCurrentName();
+    }
+
+    /// <summary>An attribute of the current element, or a prefix declaration of an element being written: M() its name or prefix, V() its value or namespace.</summary>
+    internal class NamespaceDeclaration
+    {
+        private readonly string name, value;
+        private bool written;
+        public NamespaceDeclaration(string name, string value) { this.name = name; this.value = value; }
+        public string M() => name;
+        public string V() => value;
+        /// <summary>Whether the declaration is already written (the writer's use).</summary>
+        public bool a() => written;
+        public void E(bool value) { written = value; }
+        /// <summary>Whether it declares this namespace.</summary>
+        public bool x(string uri) => string.Equals(value ?? "", uri ?? "");
+    }
+
+    /// <summary>A child element of the current element: L() name, j() text, E() kind, c() namespace.</summary>
+    internal class NativeNode
+    {
+        private readonly XmlNode node;
+        public NativeNode(XmlNode node) { this.node = node; }
+        public string L() => node.Name;
+        public string j() => node.InnerText;
+        public string E() => node.NodeType.ToString();
+        public string c() => node.NamespaceURI;
+    }
+
+    /// <summary>A namespace in scope: i() its name (xmlns:p), w() its URI, Y() its prefix, s() the element it is declared on.</summary>
+    internal class NativeElement
+    {
+        private readonly XmlAttribute declaration;
+        public NativeElement(XmlAttribute declaration) { this.declaration = declaration; }
+        public string i() => declaration.Name;
+        public string w() => declaration.Value;
+        public string Y() => declaration.Name == "xmlns" ? "" : declaration.LocalName;
+        public string s() => declaration.OwnerElement == null ? null : declaration.OwnerElement.Name;
+    }
+
+    /// <summary>The XML reader behind XmlReaderWrapper.</summary>
+    internal class Nop : IDisposable
+    {
+        private readonly XmlReaderWrapper events;
+        private readonly StringBuilder input = new StringBuilder();
+        private string file;
+        private System.Xml.XmlDocument doc;
+        private XmlNode current;
+        private bool ignoreComments = true;
+        private bool ignoreWhitespace = true;
+        private bool preserveWhitespace;
+
+        public Nop(XmlReaderWrapper events, object owner) { this.events = events; }
+
+        public void go(bool value) { ignoreComments = value; }
+        public void gN(bool value) { }
+        public void gj(bool value) { ignoreWhitespace = value; }
+
+        /// <summary>The document's text is read from this file.</summary>
+        public void gM(string path) { file = path; }
+        /// <summary>The document's text is this text.</summary>
+        public void w(string text) { input.Length = 0; input.Append(text); file = null; }
+        /// <summary>More of the document's text.</summary>
+        public void u(char[] chars, int offset, int count) { input.Append(chars, offset, count); }
+        public void qq() { }
+        public void i(bool value) { }
+
+        /// <summary>Ends the input: loads the document, reports its events and stands at the root.</summary>
+        public void qO()
+        {
+            System.Xml.XmlDocument d = new System.Xml.XmlDocument();
+            d.PreserveWhitespace = preserveWhitespace;
+            d.XmlResolver = null;
+            XmlReaderSettings settings = new XmlReaderSettings { DtdProcessing = DtdProcessing.Ignore, XmlResolver = null, IgnoreComments = ignoreComments };
+            try
+            {
+                using (XmlReader r = file != null
+                    ? XmlReader.Create(StringUtil2.NormalizePath(file), settings)
+                    : XmlReader.Create(new System.IO.StringReader(input.ToString()), settings))
+                {
+                    d.Load(r);
+                }
+            }
+            catch (Exception e)
+            {
+                throw new XmlWriterException(e);
+            }
+            input.Length = 0;
+            doc = d;
+            current = d;
+            foreach (XmlNode n in d.ChildNodes) Report(n);
+        }
+
+        private void Report(XmlNode n)
+        {
+            switch (n.NodeType)
+            {
+                case XmlNodeType.Element:
+                    events.OnElementBegin(n.NamespaceURI, n.LocalName, n.Name, !n.HasChildNodes);
+                    foreach (XmlNode c in n.ChildNodes) Report(c);
+                    events.OnElementEnd(n.NamespaceURI, n.LocalName, n.Name, !n.HasChildNodes);
+                    break;
+                case XmlNodeType.Text:
+                case XmlNodeType.CDATA:
+                    events.OnStartDocument(n.Value);
+                    break;
+                case XmlNodeType.Whitespace:
+                case XmlNodeType.SignificantWhitespace:
+                    if (!ignoreWhitespace) events.OnWhitespace(n.Value);
+                    break;
+                case XmlNodeType.Comment:
+                    events.OnComment(n.Value);
+                    break;
+                case XmlNodeType.ProcessingInstruction:
+                    events.OnProcessingInstruction(n.Value);
+                    break;
+            }
+        }
+
+        /// <summary>Reads ("Name") or sets ("Name=Value") a setting.</summary>
+        public string o(string setting)
+        {
+            int eq = setting.IndexOf('=');
+            string name = eq < 0 ? setting : setting.Substring(0, eq);
+            string value = eq < 0 ? null : setting.Substring(eq + 1);
+            if (StringUtil2.EqualsIgnoreCase(name, "PreserveWhitespace"))
+            {
+                if (value != null) preserveWhitespace = StringUtil2.ToBoolean(value, false);
+                return StringUtil2.Xm(preserveWhitespace);
+            }
+            return "";
+        }
+
+        /// <summary>Moves the current position.</summary>
+        public void gf(string path)
+        {
+            if (string.IsNullOrEmpty(path)) return;
+            XmlNode n = Find(path);
+            if (n == null) throw new XmlWriterException(401, "XPath does not exist: " + path);
+            current = n;
+        }
+
+        /// <summary>Whether a path leads to an element.</summary>
+        public bool gE(string path) => Find(path) != null;
+
+        /// <summary>The current position: "/" at the root, else "/name[n]/name[n]/".</summary>
+        public string qb()
+        {
+            if (current == null || current is System.Xml.XmlDocument) return "/";
+            StringBuilder sb = new StringBuilder();
+            for (XmlNode n = current; n != null && !(n is System.Xml.XmlDocument); n = n.ParentNode)
+            {
+                sb.Insert(0, n.Name + "[" + Position(n) + "]/");
+            }
+            return "/" + sb;
+        }
+
+        public string qi() => current == null ? null : current.Name;
+        public string qN() => current == null ? null : current.InnerText;
+        public string qe() => current == null ? null : current.InnerText;
+        public string qx() => current == null ? null : current.Prefix;
+        public string qm() => current == null ? null : current.LocalName;
+        public string qU() => current == null ? null : current.NamespaceURI;
+
+        /// <summary>The current element's attributes (namespace declarations left out).</summary>
+        public ArrayList qg()
+        {
+            ArrayList list = new ArrayList();
+            if (current != null && current.Attributes != null)
+            {
+                foreach (XmlAttribute a in current.Attributes)
+                {
+                    if (a.Name != "xmlns" && !a.Name.StartsWith("xmlns:")) list.Add(new NamespaceDeclaration(a.Name, a.Value));
+                }
+            }
+            return list;
+        }
+
+        /// <summary>The current element's child elements.</summary>
+        public ArrayList qF()
+        {
+            ArrayList list = new ArrayList();
+            if (current != null)
+            {
+                foreach (XmlNode c in current.ChildNodes) if (c is XmlElement) list.Add(new NativeNode(c));
+            }
+            return list;
+        }
+
+        /// <summary>The namespaces declared on the current element and above it.</summary>
+        public ArrayList qj()
+        {
+            ArrayList list = new ArrayList();
+            for (XmlNode n = current; n != null; n = n.ParentNode)
+            {
+                if (n.Attributes == null) continue;
+                foreach (XmlAttribute a in n.Attributes)
+                {
+                    if (a.Name == "xmlns" || a.Name.StartsWith("xmlns:")) list.Add(new NativeElement(a));
+                }
+            }
+            return list;
+        }
+
+        /// <summary>The namespace URI of a prefix at the current position.</summary>
+        public string V(string prefix) => current == null ? null : current.GetNamespaceOfPrefix(prefix);
+
+        public void Dispose() { doc = null; current = null; }
+
+        private XmlNode Find(string path)
+        {
+            if (doc == null) return null;
+            XmlNode n = path.StartsWith("/") ? doc : current;
+            foreach (string raw in path.Split('/'))
+            {
+                string step = raw.Trim();
+                if (step.Length == 0 || step == ".") continue;
+                if (step == "..")
+                {
+                    n = n.ParentNode;
+                }
+                else
+                {
+                    string name = step;
+                    int index = 1;
+                    int open = step.IndexOf('[');
+                    if (open >= 0 && step.EndsWith("]"))
+                    {
+                        name = step.Substring(0, open);
+                        if (!int.TryParse(step.Substring(open + 1, step.Length - open - 2), out index)) return null;
+                    }
+                    n = Child(n, name, index);
+                }
+                if (n == null) return null;
+            }
+            return n;
+        }
+
+        private static XmlNode Child(XmlNode parent, string name, int index)
+        {
+            int count = 0;
+            foreach (XmlNode c in parent.ChildNodes)
+            {
+                if (!(c is XmlElement)) continue;
+                if (name.Length == 0 || name == "*" || c.Name == name)
+                {
+                    if (++count == index) return c;
+                }
+            }
+            return null;
+        }
+
+        private static int Position(XmlNode n)
+        {
+            int count = 0;
+            foreach (XmlNode c in n.ParentNode.ChildNodes)
+            {
+                if (c is XmlElement && c.Name == n.Name) count++;
+                if (c == n) return count;
+            }
+            return 1;
+        }
+    }
+}

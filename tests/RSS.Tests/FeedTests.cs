@@ -1,0 +1,86 @@
+using System;
+using System.ComponentModel;
+using System.Data;
+using System.Data.CData.RSS;
+using System.Linq;
+using Xunit;
+
+namespace RSS.Tests
+{
+    public class FeedTests
+    {
+        /// <summary>An open connection to a feed, begun behind the license check (which refuses every key).</summary>
+        private static RSSConnection Open(string connectionString)
+        {
+            RSSConnection connection = new RSSConnection(connectionString);
+            connection.RuntimeLicense = "ANY-KEY";
+            Assert.Throws<LicenseException>(() => connection.Open());
+            Assert.Equal(ConnectionState.Closed, connection.State);
+            connection.OpenFeed();
+            return connection;
+        }
+
+        /// <summary>What the add-in does with a feed: the first view of TABLES, then SELECT * FROM it through an adapter.</summary>
+        private static DataTable ReadFirstView(RSSConnection connection)
+        {
+            DataTable tables = connection.GetSchema("TABLES", null);
+            DataRow[] views = tables.Select("TABLE_TYPE='VIEW'");
+            Assert.Single(views);
+            string table = (string)views[0]["TABLE_NAME"];
+            RSSCommand command = connection.CreateCommand();
+            command.CommandText = table;
+            command.CommandType = CommandType.TableDirect;
+            DataTable data = new DataTable();
+            RSSDataAdapter adapter = new RSSDataAdapter();
+            adapter.SelectCommand = command;
+            adapter.Fill(data);
+            data.TableName = table;
+            return data;
+        }
+
+        [Fact]
+        public void RssFeedIsOneViewWhoseItemsAreRows()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("timeout=30;uri=" + server.Url("/news.rss") + ";format=RSS;Other='UserAgent=RssTests/1.0'"))
+            {
+                DataTable data = ReadFirstView(connection);
+
+                Assert.Equal("Local_News_Today", data.TableName);
+                Assert.Equal(2, data.Rows.Count);
+                DataRow first = data.Rows[0];
+                Assert.Equal("First story", first["title"]);
+                Assert.Equal("http://127.0.0.1/news/1", first["Link"]);
+                Assert.Equal("The first & best story.", first["Description"]);
+                Assert.Equal("http://127.0.0.1/img/1.jpg", first["EnclosureURL"]);
+                Assert.Equal("http://127.0.0.1/img/1-large.jpg", first["MediaContentURL"]);
+                Assert.Equal("http://127.0.0.1/img/1-small.jpg", first["MediaThumbnailURL"]);
+                Assert.Equal("town\r\nweather", first["Category"]);
+                Assert.Equal(new DateTime(2003, 6, 10, 4, 0, 0, DateTimeKind.Utc), ((DateTime)first["PubDate"]).ToUniversalTime());
+                Assert.Equal("Local News: Today", first["FeedTitle"]);
+                DataRow second = data.Rows[1];
+                Assert.Equal("Second story", second["title"]);
+                Assert.Equal("<p>Second</p>", second["Description"]);
+                Assert.Equal(DBNull.Value, second["EnclosureURL"]);
+                Assert.Equal("Local News: Today", second["FeedTitle"]);
+                Assert.All(server.UserAgents, a => Assert.Equal("RssTests/1.0", a));
+            }
+        }
+
+        [Fact]
+        public void AtomFeedIsOneViewWhoseEntriesAreRows()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.atom") + ";format=ATOM"))
+            {
+                DataTable data = ReadFirstView(connection);
+
+                Assert.Equal("Atom_Sample", data.TableName);
+                Assert.Equal(new[] { "Atom entry one", "Atom entry two" }, data.Rows.Cast<DataRow>().Select(r => (string)r["title"]).ToArray());
+                Assert.Equal("http://127.0.0.1/atom/1", data.Rows[0]["LinkHRef"]);
+                Assert.Equal("http://127.0.0.1/img/a1.jpg", data.Rows[0]["MediaThumbnailURL"]);
+                Assert.Equal(DBNull.Value, data.Rows[1]["MediaThumbnailURL"]);
+            }
+        }
+    }
+}
