@@ -110,5 +110,21 @@ namespace ceo190K {
 			}
 			throw new bA("ExchangeError", "The item [" + itemId + "] was not found.");
 		}
+
+		/// <summary>The change key of a folder, read with GetFolder.</summary>
+		protected internal string GetFolderChangeKey(string table, string folderId) {
+			IrX request = w.qJ();
+			AL.OW(r, request, true);
+			request.yc("foldername", table.ToLower());
+			request.yc("folderid", folderId);
+			request.yh("fieldname#", "FolderChangeKey");
+			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
+			foreach (IrX item in w.Ug(new ggu(), request)) {
+				if (!AL.fM(item.nX("ews:FolderChangeKey"))) {
+					return item.nX("ews:FolderChangeKey");
+				}
+			}
+			throw new bA("ExchangeError", "The folder [" + folderId + "] was not found.");
+		}
 	}
 }

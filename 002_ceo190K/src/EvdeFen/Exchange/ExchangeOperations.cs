@@ -3,80 +3,80 @@ using System.Collections.Generic;
 using System.Text;
 using EvdeFen.Sql;
 
-namespace EvdeFen.Exchange
+namespace ceo190K
 {
 	// Represents the base operation in order to implement MIROREL features in a generic manner.
-	internal class ExchangeBaseOperation : BaseOperation, MirorelOperation, IwsaCallback
+	internal class gIN : gIA, IW, HV
 	{
-		private IDataRequest _oRequest;
+		private IKd _oRequest;
 
 		// Factory-method for creating a Exchange operation class.
 		// 'sOperation' must be one of the supported Exchange operation names.
-		public static MirorelOperation GetOperation(string sOperation)
+		public static IW GetOperation(string sOperation)
 		{
-			MirorelOperation oRet = null;
+			IW oRet = null;
 
 			if (sOperation.Equals("ewsSendItem"))
 			{
-				oRet = new OperationEWSSendItem();
+				oRet = new ExchangeSendItem();
 			}
 			else if (sOperation.Equals("ewsMoveItem"))
 			{
-				oRet = new OperationEWSMoveItem();
+				oRet = new ggN();
 			}
 			else if (sOperation.Equals("ewsCreateFolder"))
 			{
-				oRet = new OperationEWSCreateFolder();
+				oRet = new CreateFolderOperation();
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
-				oRet = new OperationEWSUpdateFolder();
+				oRet = new ExchangeUpdateFolder();
 			}
 			else if (sOperation.Equals("ewsDeleteFolder"))
 			{
-				oRet = new OperationEWSDeleteFolder();
+				oRet = new DeleteFolderOperation();
 			}
 			else if (sOperation.Equals("ewsGetFolder"))
 			{
-				oRet = new OperationEWSGetFolder();
+				oRet = new ggu();
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				oRet = new OperationEWSGetUserOofSettings();
+				oRet = new ggd();
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				oRet = new OperationEWSGetAttachment();
+				oRet = new ggs();
 			}
 			else
 			{
 				// Any name outside the mapped set fails here instead of returning null, so every
 				// operation name must be added to this chain.
-				throw new MirorelException("operation", "The operation [" + sOperation + "] has not been mapped.");
+				throw new bA("operation", "The operation [" + sOperation + "] has not been mapped.");
 			}
 
 			return oRet;
 		}
 
 		// Gathers all inputs for the Exchange operation...
-		public void Handle(IDataRequest req)
+		public void R(IKd req)
 		{
 			_oRequest = req;
 			// Inputs are validated before reading the operation name, because everything below
 			// depends on the request attributes.
-			ValidateInputs(_oRequest, true);
+			B(_oRequest, true);
 
-			string sOperation = _oRequest.GetAttribute("operationname");
+			string sOperation = _oRequest.nU("operationname");
 
 			ConfigureOperation(sOperation);
 
-			_oArgs.PutValue("url", _oRequest.GetAttribute("server"));
+			r.yh("url", _oRequest.nU("server"));
 
 			// Rows from an earlier call are cleared so one handler instance does not return stale
 			// results.
-			_aRows.Clear();
+			e.Clear();
 
-			req.ExecuteRequest(GetOperation(sOperation), _oArgs, this);
+			req.ci(GetOperation(sOperation), r, this);
 		}
 
 		// Configures all inputs for the Exchange request.
@@ -87,122 +87,122 @@ namespace EvdeFen.Exchange
 			// move items go out with the common inputs alone.
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
-				InfoSet oHelper = _oRequest.GetFieldHelper();
-				oHelper.PutValue("query:table", _sTable);
-				oHelper.PutValue("connectionobject", Connection.GetConnectionProperty("connectionobject"));
-				ColumnInfo[] colInfo = Normalizer.GetColumnInfo(_oRequest, _sTable);
+				IrX oHelper = _oRequest.qJ();
+				oHelper.yh("query:table", base.c);
+				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
+				ColumnInfo[] colInfo = djh.A();
 
-				_oArgs.PutValue("url", _oRequest.GetAttribute("server"));
-				_oArgs.PutValue("foldername", _sTable);
+				r.yh("url", _oRequest.nU("server"));
+				r.yh("foldername", base.c);
 
-				string sUpdates = Update.Columns();
-				if (StringUtility.IsEmpty(sUpdates))
+				string sUpdates = U.p();
+				if (AL.fM(sUpdates))
 				{
-					throw new MirorelException("ExchangeError", "You must specify column(s) to update");
+					throw new bA("ExchangeError", "You must specify column(s) to update");
 				}
 
 				// The column list comes back as "names|values", each half comma-separated, so name
 				// i pairs with value i; e.g. "a,b|1,2" sets a=1 and b=2.
-				string[] sNamesArray = StringUtility.Split(StringUtility.Split(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = StringUtility.Split(StringUtility.Split(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
 				{
 					// Only columns both defined on the table and named in the statement are passed
 					// on; unknown names in the statement are ignored.
-					int fieldindex = FindString(sNamesArray, c.GetColumnName());
+					int fieldindex = m(sNamesArray, c.GetColumnName());
 					if (fieldindex > -1)
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = StringUtility.IsEmpty(fieldotherxpath) ? GetXpathStart(_sTable) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
-						_oArgs.PutValue("fieldotherxpath#", fieldotherxpath);
-						_oArgs.PutValue("fieldotherindex#", StringUtility.Coalesce(c.GetExtraInfo("other:FieldIndex"), ""));
-						_oArgs.PutValue("fieldname#", sNamesArray[fieldindex]);
-						_oArgs.PutValue("fieldvalue#", sValuesArray[fieldindex]);
+						r.yh("fieldotherxpath#", fieldotherxpath);
+						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldname#", sNamesArray[fieldindex]);
+						r.yh("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
-				InfoSet oHelper = _oRequest.GetFieldHelper();
-				oHelper.PutValue("query:table", _sTable);
-				oHelper.PutValue("connectionobject", Connection.GetConnectionProperty("connectionobject"));
-				ColumnInfo[] colInfo = Normalizer.GetColumnInfo(_oRequest, _sTable);
+				IrX oHelper = _oRequest.qJ();
+				oHelper.yh("query:table", base.c);
+				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
+				ColumnInfo[] colInfo = djh.A();
 
 				// The required values for updating an Exchange folder
-				_oArgs.PutValue("url", _oRequest.GetAttribute("server"));
-				_oArgs.PutValue("foldername", _sTable.ToLower());
-				string folderId = _oRequest.GetAttribute("FolderId");
-				_oArgs.PutValue("folderid", folderId);
+				r.yh("url", _oRequest.nU("server"));
+				r.yh("foldername", base.c.ToLower());
+				string folderId = _oRequest.nU("FolderId");
+				r.yh("folderid", folderId);
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
-				string folderchangekey = Update.GetUpdateValue();
-				if (StringUtility.IsEmpty(folderchangekey))
+				string folderchangekey = U.Go();
+				if (AL.fM(folderchangekey))
 				{
-					folderchangekey = GetFolderChangeKey(_sTable, folderId);
+					folderchangekey = GetFolderChangeKey(base.c, folderId);
 				}
-				_oArgs.PutValue("folderchangekey", folderchangekey);
+				r.yh("folderchangekey", folderchangekey);
 
-				string sUpdates = Update.Fields();
-				if (StringUtility.IsEmpty(sUpdates))
+				string sUpdates = U.m();
+				if (AL.fM(sUpdates))
 				{
-					throw new MirorelException("ExchangeError", "You must specify column(s) to update");
+					throw new bA("ExchangeError", "You must specify column(s) to update");
 				}
 				
-				string[] sNamesArray = StringUtility.Split(StringUtility.Split(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = StringUtility.Split(StringUtility.Split(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
 				{
-					int fieldindex = FindString(sNamesArray, c.GetColumnName());
+					int fieldindex = m(sNamesArray, c.GetColumnName());
 					if (fieldindex > -1)
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = StringUtility.IsEmpty(fieldotherxpath) ? GetXpathStart(_sTable) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
-						_oArgs.PutValue("fieldotherxpath#", fieldotherxpath);
-						_oArgs.PutValue("fieldotherindex#", StringUtility.Coalesce(c.GetExtraInfo("other:FieldIndex"), ""));
-						_oArgs.PutValue("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
-						_oArgs.PutValue("fieldname#", sNamesArray[fieldindex]);
-						_oArgs.PutValue("fieldvalue#", sValuesArray[fieldindex]);
+						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						r.yh("fieldotherxpath#", fieldotherxpath);
+						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
+						r.yh("fieldname#", sNamesArray[fieldindex]);
+						r.yh("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsDeleteFolder"))
 			{
 				// The required values for deleting a folder
-				_oArgs.PutValue("url", _oRequest.GetAttribute("server"));
-				_oArgs.PutValue("foldername", _sTable.ToLower());
-				_oArgs.PutValue("parentfoldername", Update.GetKeyValue());
-				_oArgs.PutValue("folderid", _oRequest.GetAttribute("FolderId"));
-				string folderchangekey = Update.GetUpdateValue();
-				if (StringUtility.IsEmpty(folderchangekey))
+				r.yh("url", _oRequest.nU("server"));
+				r.yh("foldername", base.c.ToLower());
+				r.yh("parentfoldername", U.G());
+				r.yh("folderid", _oRequest.nU("FolderId"));
+				string folderchangekey = U.Go();
+				if (AL.fM(folderchangekey))
 				{
-					folderchangekey = GetFolderChangeKey(_sTable, _oRequest.GetAttribute("FolderId"));
+					folderchangekey = GetFolderChangeKey(base.c, _oRequest.nU("FolderId"));
 				}
-				_oArgs.PutValue("folderchangekey", folderchangekey);
+				r.yh("folderchangekey", folderchangekey);
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				_oArgs.PutValue("OofUser", _oRequest.GetAttribute("User"));
-				_oArgs.PutValue("ImpersonationUser", _oRequest.GetAttribute("ImpersonationUser"));
+				r.yh("OofUser", _oRequest.nU("User"));
+				r.yh("ImpersonationUser", _oRequest.nU("ImpersonationUser"));
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				_oArgs.PutValue("AttachmentIds", _oRequest.GetAttribute("AttachmentIds"));
-				_oArgs.PutValue("IncludeMimeContent", _oRequest.GetAttribute("IncludeMimeContent"));
-				_oArgs.PutValue("BodyType", _oRequest.GetAttribute("BodyType"));
+				r.yh("AttachmentIds", _oRequest.nU("AttachmentIds"));
+				r.yh("IncludeMimeContent", _oRequest.nU("IncludeMimeContent"));
+				r.yh("BodyType", _oRequest.nU("BodyType"));
 			}
             
 		}
 
 		// Returns a description of this procedure...
-		public string GetDescription()
+		public string c()
 		{
 			StringBuilder sb = new StringBuilder();
 
@@ -215,84 +215,84 @@ namespace EvdeFen.Exchange
 		}
 
 		// Exchange operation callback...
-		public void OnInvokeReturned(InfoSet oOutput)
+		public void Ut(IrX oOutput)
 		{
 			string key;
 
 			// Only outputs prefixed "ews:" are copied back, with the four-character prefix cut
 			// off; empty values are skipped so they do not overwrite request values.
-			string[] vals = oOutput.GetNames("ews:*");
+			string[] vals = oOutput.nJ("ews:*");
 
 			for (int i = 0; i < vals.Length; i++)
 			{
 				key = vals[i];
-				if (StringUtility.IsEmpty(oOutput.GetValue(key)) == false)
+				if (AL.fM(oOutput.nX(key)) == false)
 				{
-					_oRequest.SetValue(SLString.Substring(key, 4), oOutput.GetValue(key));
+					_oRequest.Ul(ItW.V(key, 4), oOutput.nX(key));
 				}
 			}
 			
 			// The request is completed only after every output has been copied to it.
-			_oRequest.CompleteRequest();
+			_oRequest.qP();
 		}
            
 
 	} // end class
 
 	// Adds attendees to a calendar item or updates existing ones.
-	internal class OperationEWSAddAttendee : BaseOperation, MirorelOperation, IwsaCallback
+	internal class gIm : gIA, IW, HV
 	{
-		private IDataRequest _oRequest;
+		private IKd _oRequest;
 
-        public string GetDescription()
+        public string c()
         {
 			string sRet = null;
 
 			return sRet;
 		}
         // Gathers all inputs for the operation...
-        public void Handle(IDataRequest req)
+        public void R(IKd req)
 		{
 			_oRequest = req;
-			ValidateInputs(_oRequest, true);
+			B(_oRequest, true);
 
-			if (StringUtility.IsEmpty(_oArgs.GetValue("emailaddress")))
+			if (AL.fM(r.nX("emailaddress")))
 			{
-				throw new MirorelException("401", "The email address must be specified.");
+				throw new bA("401", "The email address must be specified.");
 			}
 
-			if (StringUtility.IsEmpty(_oArgs.GetValue("itemid")))
+			if (AL.fM(r.nX("itemid")))
 			{
-				throw new MirorelException("401", "ItemId must be specified.");
+				throw new bA("401", "ItemId must be specified.");
 			}
 
-			if (StringUtility.IsEmpty(_oArgs.GetValue("sendmeetinginvitations")) == false)
+			if (AL.fM(r.nX("sendmeetinginvitations")) == false)
 			{
-				string param = _oArgs.GetValue("sendmeetinginvitations").ToLower();
+				string param = r.nX("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
 				{
-					throw new MirorelException("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
+					throw new bA("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
 				}
 			}
 			
-			InfoSet oHelper = _oRequest.GetFieldHelper();
-            oHelper.PutValue("query:table", _sTable);
-            oHelper.PutValue("connectionobject", Connection.GetConnectionProperty("connectionobject"));
-			_oArgs.PutValue("url", _oRequest.GetAttribute("server"));
-			_oArgs.PutValue("foldername", _sTable.ToLower());
-			_oArgs.PutValue("itemid", _oRequest.GetAttribute("ItemId"));
-			_oArgs.PutValue("isAttendeesTable", "true");
+			IrX oHelper = _oRequest.qJ();
+            oHelper.yh("query:table", base.c);
+            oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
+			r.yh("url", _oRequest.nU("server"));
+			r.yh("foldername", base.c.ToLower());
+			r.yh("itemid", _oRequest.nU("ItemId"));
+			r.yh("isAttendeesTable", "true");
 
 			// The current attendee list is read first so that the write sends the full list,
 			// keeping attendees the statement does not touch.
 			_aAttendees = GetAttendees();
 
 			// Handle inserts differently
-			if (QueryType == StatementType.INSERT)
+			if (O.GetStatementType() == StatementType.INSERT)
 			{
 				// An insert appends without checking for an existing entry with the same address,
 				// so a repeated insert adds a duplicate.
-				_aAttendees.Add(new ctAttendee(_oArgs.GetValue("name"), _oArgs.GetValue("emailaddress")));
+				_aAttendees.Add(new ctAttendee(r.nX("name"), r.nX("emailaddress")));
 			}
 			else
 			{
@@ -300,9 +300,9 @@ namespace EvdeFen.Exchange
                 string newEmailAddress = "";
 
                 // If the statement sets the emailaddress column, use that value as the attendee's new email address
-                foreach (SqlColumn column in Query.GetStatement().GetColumns())
+                foreach (SqlColumn column in O.GetStatement().GetColumns())
                 {
-                    if (StringUtility.EqualsIgnoreCase(column.GetColumnName(), "emailaddress"))
+                    if (ItW.I(column.GetColumnName(), "emailaddress"))
                     {
                         newEmailAddress = column.GetValueExpr().Evaluate().GetOriginalValue().ToString();
                     }
@@ -310,13 +310,13 @@ namespace EvdeFen.Exchange
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (StringUtility.EqualsIgnoreCase(_oArgs.GetValue("emailaddress"), a.GetOriginalEmailAddress()))
+					if (ItW.I(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
-						a.SetName(_oArgs.GetValue("name"));
+						a.SetName(r.nX("name"));
 						// Update the email address, if specified
-                        if (!StringUtility.EqualsIgnoreCase(newEmailAddress, ""))
+                        if (!ItW.I(newEmailAddress, ""))
                         {
                             a.SetEmailAddress(newEmailAddress);
                         }
@@ -326,61 +326,60 @@ namespace EvdeFen.Exchange
 				// It wasn't a new attendee and they don't exist already...
 				if (found == false)
 				{
-					throw new MirorelException("404", "The attendee with the specified email, does not exist.");
+					throw new bA("404", "The attendee with the specified email, does not exist.");
 				}
 			}
 
 			// The count and indexed name and address values let the request template repeat one
 			// attendee block per entry.
-			_oArgs.PutValue("totalattendees", Convert.ToString(_aAttendees.Count()));
+			r.yh("totalattendees", Convert.ToString(_aAttendees.f()));
 
 			// Set the args for each of the attendees which is then looped through in the request template
-			for (int i = 0; i < _aAttendees.Count(); i++)
+			for (int i = 0; i < _aAttendees.f(); i++)
 			{
-				_oArgs.SetValue("name", _aAttendees.Get(i).GetName(), i);
-				_oArgs.SetValue("emailaddress", _aAttendees.Get(i).GetEmailAddress(), i);
+				r.yc("name#" + (i + 1), _aAttendees.FP(i).GetName());
+				r.yc("emailaddress#" + (i + 1), _aAttendees.FP(i).GetEmailAddress());
 			}
 
-            _oRequest.ExecuteRequest(new CreateItemOperation(), _oArgs, this);
+            _oRequest.ci(new ggC(), r, this);
 		}
 
-        public void OnInvokeReturned(InfoSet result)
+        public void Ut(IrX result)
 		{
-			_oRequest.SetValue("@affectedrows", "1");
+			_oRequest.Ul("@affectedrows", "1");
 
-			_oRequest.CompleteRequest();
+			_oRequest.qP();
 		}
 
 		//Gets a list of current attendees using the API's Get method
-		private GList<ctAttendee> GetAttendees()
+		private INb<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
-			string attendeeType = StringUtility.EqualsIgnoreCase(_sTable, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
-			GList<ctAttendee> l = new GList<ctAttendee>();
+			string attendeeType = ItW.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
+			INb<ctAttendee> l = new INb<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
-            InfoSet oHelper = _oRequest.GetFieldHelper();
-            GetItemOperation op = new GetItemOperation();
-			StringUtility.AddToArgs(_oArgs, oHelper, false);
-			InfoSet[] resInfoSet = _oRequest.ExecuteRequest(op, _oArgs);
-			string response = resInfoSet[0].GetValue("response");
-			XmlParser p = new XmlParser(_oRequest);
+            IrX oHelper = _oRequest.qJ();
+            ggW op = new ggW();
+			AL.OW(oHelper, r, false);
+			IrX[] resInfoSet = _oRequest.Ug(op, r);
+			string response = resInfoSet[0].nX("response");
+			gg p = new gg(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
-			p.DefineTable(new IOTable(), "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
-			p.SetSource(response, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox");
-			GList<InfoSet> rows = p.FetchRows();
-			p.CloseSource();
+			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
+			p.m(response);
+			INb<IrX> rows = p.Y();
 
 			// Loop through them and stuff them into our new List
-			foreach (InfoSet t in rows)
+			foreach (IrX t in rows)
             {
-				l.Add(new ctAttendee(t.GetValue("name"), t.GetValue("emailaddress")));
+				l.Add(new ctAttendee(t.nX("name"), t.nX("emailaddress")));
 			}
 			
 			return l;
 		} 
 
-		private GList<ctAttendee> _aAttendees = new GList<ctAttendee>();
+		private INb<ctAttendee> _aAttendees = new INb<ctAttendee>();
 
 		//This will just be a class for holding attendee data while we're in the middle of the operation. Strictly internal use.
 		private sealed class ctAttendee
