@@ -77,8 +77,9 @@ Public Class DataPointFramework
     End Sub
 
     ''' <summary>
-    ''' An opened DataPoint presentation is brought to the current structure and, when its
-    ''' properties ask for it, refreshed at once, with the progress dialog when ShowOpenDialog is set.
+    ''' An opened DataPoint presentation is brought to the current structure, asks for its variables
+    ''' when AutoOpenVariables is set and, when its properties ask for it, is refreshed at once, with
+    ''' the progress dialog when ShowOpenDialog is set.
     ''' </summary>
     Public Sub PowerPoint_AfterPresentationOpen(ByVal Pres As Microsoft.Office.Interop.PowerPoint.Presentation)
         Try
@@ -86,6 +87,15 @@ Public Class DataPointFramework
             Dim PresProps As New Presentation(Pres, DataServer)
             If Not PresProps.DataPointEnabled() Then Exit Sub
             PresProps.CheckForPresentationUpdates()
+            If PresProps.AutoOpenVariables Then
+                Dim f As New PresentationVariables
+                f.Variables = PresProps.Variables
+                f.AutoOpenVariables = True
+                If f.ShowDialog() = DialogResult.OK Then
+                    PresProps.Variables = f.Variables
+                    PresProps.AutoOpenVariables = f.AutoOpenVariables
+                End If
+            End If
             If PresProps.RefreshAfterOpening Then
                 DataServer.AddServer(PresProps)
                 If PresProps.ShowOpenDialog Then

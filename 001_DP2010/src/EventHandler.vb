@@ -15,7 +15,7 @@ Friend Module EventHandler
     Private Sub CopyProperties(ByVal Source As Object, ByVal Target As Object)
         Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
         For Each TargetProperty As PropertyInfo In Target.GetType.GetProperties(Flags)
-            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags)
+            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags Or BindingFlags.IgnoreCase)
             If SourceProperty Is Nothing OrElse Not SourceProperty.CanRead OrElse Not TargetProperty.CanWrite Then Continue For
             If SourceProperty.GetIndexParameters.Length > 0 OrElse TargetProperty.GetIndexParameters.Length > 0 Then Continue For
             Try
