@@ -123,5 +123,10 @@ namespace SshTransport
 		{
 			return string.Format(CultureInfo.InvariantCulture, format, args);
 		}
+
+		public static string y(string format, object[] args)
+		{
+			return Format(format, args);
+		}
 	}
 }

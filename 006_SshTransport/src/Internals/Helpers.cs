@@ -14,6 +14,9 @@ namespace SshTransport
 		public static bool S(string value) { return string.IsNullOrEmpty(value); }
 		public static string S(string value, bool keepNull) { return value == null ? (keepNull ? null : "") : value; }
 
+		/// <summary>Connection property key of a setting name: lower case, without blanks ("Use SSL" gives "usessl").</summary>
+		public static string Normalize(string name) { return name == null ? null : name.Replace(" ", "").ToLowerInvariant(); }
+
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool AreEqual(string a, string b) { return EqualsIgnoreCase(a, b); }
 

@@ -1,0 +1,57 @@
+using System;
+using System.Collections.Generic;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// One row of a provider-made result: values by column name; hu reads a value, oo sets one.
+	/// </summary>
+	internal class ColumnMeta
+	{
+		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+		public object hu(string name)
+		{
+			object value;
+			return values.TryGetValue(name, out value) ? value : null;
+		}
+
+		public void oo(string name, object value) { values[name] = value; }
+	}
+
+	/// <summary>
+	/// The connection settings described for sys_connection_props: records of 11 strings (Name,
+	/// ShortDescription, Type, Values, Default, Category, Required, Value, IsSessionProperty,
+	/// IsSensitive, PropertyName), one row per record. f counts the rows, K gives one.
+	/// </summary>
+	internal sealed class ConnectionPropertyList
+	{
+		public static readonly string[] Fields = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
+
+		private readonly List<ColumnMeta> rows = new List<ColumnMeta>();
+
+		public ConnectionPropertyList(string[] records)
+		{
+			for (int start = 0; start + Fields.Length <= records.Length; start += Fields.Length)
+			{
+				ColumnMeta row = new ColumnMeta();
+				for (int i = 0; i < Fields.Length; i++)
+				{
+					row.oo(Fields[i], Fields[i] == "Required" ? (object)SecurityHelpers.ParseBool(records[start + i], false) : records[start + i]);
+				}
+				rows.Add(row);
+			}
+		}
+
+		public int f() { return rows.Count; }
+		public ColumnMeta K(int index) { return rows[index]; }
+	}
+
+	/// <summary>
+	/// Table and procedure scripts a provider carries for its schema. The MySQL provider reads its
+	/// schema from the server, so it carries none.
+	/// </summary>
+	internal sealed class ProviderSchema
+	{
+	}
+}

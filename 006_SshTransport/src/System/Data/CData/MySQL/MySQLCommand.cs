@@ -1,0 +1,150 @@
+using System;
+using System.ComponentModel;
+using System.Data;
+using System.Data.Common;
+using SshTransport;
+
+namespace System.Data.CData.MySQL
+{
+	/// <summary>
+	/// A SQL statement or stored procedure to run on a MySQLConnection.
+	/// </summary>
+	public class MySQLCommand : DbCommand, IDbCommand, IDisposable, ICloneable
+	{
+		private MySQLConnection connection;
+		private MySQLTransaction transaction;
+		private readonly MySQLParameterCollection parameters = new MySQLParameterCollection();
+		private string commandText = "";
+		private int commandTimeout = 60;
+		private CommandType commandType = CommandType.Text;
+		private bool designTimeVisible = true;
+		private UpdateRowSource updatedRowSource = UpdateRowSource.None;
+		private MySQLDataReader currentReader;
+
+		public MySQLCommand() : this("", null) { }
+		public MySQLCommand(string commandText) : this(commandText, null) { }
+		public MySQLCommand(string commandText, MySQLConnection connection) : this(commandText, connection, null) { }
+
+		public MySQLCommand(string commandText, MySQLConnection connection, MySQLTransaction transaction)
+		{
+			CommandText = commandText;
+			Connection = connection;
+			Transaction = transaction;
+		}
+
+		/// <summary>The copy shares the connection and transaction; its parameters are copies.</summary>
+		public MySQLCommand(MySQLCommand cmd) : this(cmd.CommandText, cmd.Connection, cmd.Transaction)
+		{
+			CommandTimeout = cmd.CommandTimeout;
+			CommandType = cmd.CommandType;
+			DesignTimeVisible = cmd.DesignTimeVisible;
+			UpdatedRowSource = cmd.UpdatedRowSource;
+			foreach (MySQLParameter p in cmd.Parameters)
+			{
+				Parameters.Add(p.Clone());
+			}
+		}
+
+		public override string CommandText { get { return commandText; } set { commandText = value ?? ""; } }
+		public override int CommandTimeout { get { return commandTimeout; } set { commandTimeout = value; } }
+		public override CommandType CommandType { get { return commandType; } set { commandType = value; } }
+
+		public new MySQLConnection Connection { get { return connection; } set { connection = value; } }
+		protected override DbConnection DbConnection { get { return connection; } set { connection = (MySQLConnection)value; } }
+
+		public new MySQLParameterCollection Parameters { get { return parameters; } }
+		protected override DbParameterCollection DbParameterCollection { get { return parameters; } }
+
+		public new MySQLTransaction Transaction { get { return transaction; } set { transaction = value; } }
+		protected override DbTransaction DbTransaction { get { return transaction; } set { transaction = (MySQLTransaction)value; } }
+
+		[EditorBrowsable(EditorBrowsableState.Never), Browsable(false), DefaultValue(true)]
+		public override bool DesignTimeVisible { get { return designTimeVisible; } set { designTimeVisible = value; } }
+		public override UpdateRowSource UpdatedRowSource { get { return updatedRowSource; } set { updatedRowSource = value; } }
+
+		public override void Cancel() { }
+		public override void Prepare() { }
+
+		protected override DbParameter CreateDbParameter() { return new MySQLParameter(); }
+		public new MySQLParameter CreateParameter() { return new MySQLParameter(); }
+
+		private void VerifyConnectionPresentAndOpen()
+		{
+			if (connection == null) throw new InvalidOperationException("The Connection property has not been set.");
+			if (connection.State != ConnectionState.Open) throw new InvalidOperationException("The connection is not open.");
+		}
+
+		/// <summary>The statement text and command type code the connection handle runs (1 text, 4 procedure).</summary>
+		private global::EvdeFen.Sql.IResultSet Run(CommandBehavior behavior)
+		{
+			VerifyConnectionPresentAndOpen();
+			string text = CommandText;
+			int type = 1;
+			if (commandType == CommandType.TableDirect) text = "SELECT * FROM " + CommandText;
+			else if (commandType == CommandType.StoredProcedure) type = 4;
+			return connection.DataConnection.ExecuteQuery(type, text, DeriveParameters(), 0);
+		}
+
+		/// <summary>
+		/// The parameters as the engine takes them: names without '@', direction as mode (input 0,
+		/// output 1, input-output 2), DateTime and DBNull values as the engine's values.
+		/// </summary>
+		internal global::EvdeFen.Sql.QueryParameterCollection DeriveParameters()
+		{
+			global::EvdeFen.Sql.QueryParameterCollection list = new global::EvdeFen.Sql.QueryParameterCollection();
+			foreach (MySQLParameter p in parameters)
+			{
+				int mode = p.Direction == ParameterDirection.Input ? 0 : p.Direction == ParameterDirection.InputOutput ? 2 : 1;
+				object value = p.Value == DBNull.Value ? null : p.Value;
+				int type = (int)DbType.Object;
+				if (value != null) type = (int)p.DbType;
+				list.Add(new global::EvdeFen.Sql.QueryParameter(p.GetUnprefixedName(), type, mode, value));
+			}
+			return list;
+		}
+
+		public override int ExecuteNonQuery()
+		{
+			try
+			{
+				global::EvdeFen.Sql.IResultSet result = Run(CommandBehavior.Default);
+				if (result == null) return 0;
+				int count = result.GetRowsAffected();
+				result.Close();
+				return count;
+			}
+			catch (Exception e)
+			{
+				throw ExceptionTranslator.Translate(e);
+			}
+		}
+
+		public override object ExecuteScalar()
+		{
+			using (DbDataReader reader = ExecuteReader())
+			{
+				return reader.Read() ? reader.GetValue(0) : null;
+			}
+		}
+
+		public new MySQLDataReader ExecuteReader() { return (MySQLDataReader)base.ExecuteReader(); }
+		public new MySQLDataReader ExecuteReader(CommandBehavior behavior) { return (MySQLDataReader)base.ExecuteReader(behavior); }
+
+		protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior)
+		{
+			// Only one reader is open per command; an earlier open one is closed first.
+			if (currentReader != null && !currentReader.IsClosed) currentReader.Close();
+			try
+			{
+				currentReader = new MySQLDataReader(Run(behavior), this, behavior);
+				return currentReader;
+			}
+			catch (Exception e)
+			{
+				throw ExceptionTranslator.Translate(e);
+			}
+		}
+
+		public object Clone() { return new MySQLCommand(this); }
+	}
+}
