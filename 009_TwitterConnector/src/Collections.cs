@@ -179,20 +179,24 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Typed hash table: V puts, M gets (default when missing), Add adds.
+    /// Typed hash table: V puts, M gets (default when missing), Add adds; i is a cursor over the
+    /// keys in the order they were first put, B their number.
     /// </summary>
     internal class IndexTable<TKey, TValue>
     {
         private readonly Dictionary<TKey, TValue> map = new Dictionary<TKey, TValue>();
+        private readonly List<TKey> keys = new List<TKey>();
 
         public void V(TKey key, TValue value)
         {
+            if (!map.ContainsKey(key))
+                keys.Add(key);
             map[key] = value;
         }
 
         public void Add(TKey key, TValue value)
         {
-            map[key] = value;
+            V(key, value);
         }
 
         public TValue M(TKey key)
@@ -204,6 +208,19 @@ namespace Twitter.Connector
         public bool ContainsKey(TKey key)
         {
             return map.ContainsKey(key);
+        }
+
+        public Cursor i()
+        {
+            object[] items = new object[keys.Count];
+            for (int n = 0; n < keys.Count; n++)
+                items[n] = keys[n];
+            return new Cursor(items);
+        }
+
+        public int B()
+        {
+            return keys.Count;
         }
     }
 
