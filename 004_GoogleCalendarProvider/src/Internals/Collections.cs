@@ -17,6 +17,8 @@ namespace GoogleCalendarProvider {
 		public void set(int index, T value) { this[index] = value; }
 		public int K() { return Count; }
 		public T yO(int index) { return this[index]; }
+		public T[] a() { return ToArray(); }
+		public T[] p(Type elementType) { return ToArray(); }
 	}
 
 	/// <summary>
