@@ -16,10 +16,10 @@ using System.Diagnostics;
 
 namespace ceo190K {
 	#region License
-	internal sealed class KeyLicense : System.ComponentModel.License {
+	internal sealed class bEP : System.ComponentModel.License {
 		public byte[] Key;
 
-		public KeyLicense( byte[] key ) {
+		public bEP( byte[] key ) {
 			this.Key = key;
 		}
 
@@ -73,7 +73,7 @@ namespace System.Data.CData.Exchange {
 
 namespace ceo190K {
 	#region Helper Functions
-	internal sealed class LicenseValidator : VtW {
+	internal sealed partial class bEm : VtW {
 		private static object syncRoot = new object();
 		private static int hostState = 0;
 
@@ -157,7 +157,7 @@ namespace ceo190K {
 								}
 								// The caller is accepted only if its assembly carries the same
 								// public key as this assembly.
-								if ( Its.j( frames[i].GetMethod().DeclaringType.Assembly.GetName().GetPublicKey(), typeof( LicenseValidator ).Assembly.GetName().GetPublicKey() ) ) {
+								if ( Its.j( frames[i].GetMethod().DeclaringType.Assembly.GetName().GetPublicKey(), typeof( bEm ).Assembly.GetName().GetPublicKey() ) ) {
 									hostState = 1;
 								}
 								break;
@@ -171,7 +171,7 @@ namespace ceo190K {
 			return hostState == 1;
 		}
 
-		internal static void ValidateKey( int version, Type type, string text, ref int result ) {
+		internal static void C( int version, Type type, string text, ref int result ) {
 			// The key text gets a trailing NUL before conversion, matching the other
 			// string-to-byte conversions in this file.
 			ValidateKeyBytes( version, type, ( text == null ) ? null : VtW.A( text + "\0" ), ref result );
@@ -420,7 +420,7 @@ namespace ceo190K {
 					// Unlike IsHostedBySync, this walk is not cached and also requires a caller
 					// assembly major version above 18; on a match it returns an empty string and
 					// leaves status and daysLeft untouched.
-					if ( Its.j( frames[i].GetMethod().DeclaringType.Assembly.GetName().GetPublicKey(), typeof( LicenseValidator ).Assembly.GetName().GetPublicKey() ) && frames[i].GetMethod().DeclaringType.Assembly.GetName().Version.Major > 18 ) {
+					if ( Its.j( frames[i].GetMethod().DeclaringType.Assembly.GetName().GetPublicKey(), typeof( bEm ).Assembly.GetName().GetPublicKey() ) && frames[i].GetMethod().DeclaringType.Assembly.GetName().Version.Major > 18 ) {
 						text2[0] = "";
 						return text2[0];
 					}
@@ -485,7 +485,7 @@ namespace ceo190K {
 			}
 			return res + "*-*****";
 		}
-		public LicenseValidator() {
+		public bEm() {
 		}
 	}
 	#endregion
@@ -515,7 +515,7 @@ namespace System.Data.CData.Exchange {
 			infos[2] = "";
 			int num2 = 0;
 			string[] array = new string[1];
-			infos[2] = LicenseValidator.VerifyLicense(13, typeof(ExchangeConnection), ref num2, array, daysLeft );
+			infos[2] = bEm.VerifyLicense(13, typeof(ExchangeConnection), ref num2, array, daysLeft );
 			num = daysLeft[0];
 			infos[0] = ( num <= 0 ) ? "2" : "1";
 			infos[1] = string.Concat( num );

@@ -805,9 +805,9 @@ namespace System.Data.CData.Exchange
 	#endregion 
 }
 
-namespace EvdeFen.ADO.NET.Exchange {
+namespace ceo190K {
 	#region Licensing
-	internal sealed class LicenseFileContext : LicenseContext {
+	internal sealed class bEW : LicenseContext {
 		internal Hashtable savedLicenseKeys;
 
 		public override string GetSavedLicenseKey(Type type, Assembly resourceAssembly) {
@@ -898,7 +898,7 @@ namespace EvdeFen.ADO.NET.Exchange {
 			return assembly.GetManifestResourceStream(resourceName);
 		}
 
-		internal void LoadLicenses(Stream stream, string cryptoKey, LicenseFileContext context) {
+		internal void LoadLicenses(Stream stream, string cryptoKey, bEW context) {
 			IFormatter formatter = new BinaryFormatter();
 			new SecurityPermission(SecurityPermissionFlag.SerializationFormatter).PermitOnly();
 			new SecurityPermission(SecurityPermissionFlag.SerializationFormatter).Assert();
