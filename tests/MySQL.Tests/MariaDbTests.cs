@@ -1,0 +1,129 @@
+using System;
+using System.Collections.Generic;
+using SshTransport;
+using Xunit;
+
+namespace MySQL.Tests
+{
+    /// <summary>
+    /// Runs the provider's client connection and statements on the MariaDB server that .ci/run
+    /// starts on this machine. MYSQL_TEST_PORT, MYSQL_TEST_USER, MYSQL_TEST_PASSWORD and
+    /// MYSQL_TEST_DATABASE override the defaults (3306, dp, dp-pass, dp_test).
+    /// </summary>
+    public class MariaDbTests : IDisposable
+    {
+        private static string Setting(string name, string defaultValue)
+        {
+            string value = Environment.GetEnvironmentVariable(name);
+            return string.IsNullOrEmpty(value) ? defaultValue : value;
+        }
+
+        private static readonly string Host = "127.0.0.1";
+        private static readonly int Port = int.Parse(Setting("MYSQL_TEST_PORT", "3306"));
+        private static readonly string User = Setting("MYSQL_TEST_USER", "dp");
+        private static readonly string Password = Setting("MYSQL_TEST_PASSWORD", "dp-pass");
+        private static readonly string Database = Setting("MYSQL_TEST_DATABASE", "dp_test");
+
+        /// <summary>A connection handle with settings only; these tests open no data-access chain.</summary>
+        private sealed class SettingsHandle : DataConnectionHandle
+        {
+            public SettingsHandle() : base("tests") { }
+            protected internal override EvdeFen.Sql.IDataAccess CreateDataAccess() { throw new NotSupportedException(); }
+            public override object GetDbOption(EvdeFen.Sql.DbOptions option) { return null; }
+        }
+
+        private readonly MySqlClientConnection connection;
+        private readonly string table = "t_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+
+        public MariaDbTests()
+        {
+            connection = Open(Password);
+            new QueryContext("CREATE TABLE " + table + " (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50), qty INT)", 1, connection).S();
+        }
+
+        public void Dispose()
+        {
+            new QueryContext("DROP TABLE " + table, 1, connection).S();
+            connection.Close();
+        }
+
+        private static MySqlClientConnection Open(string password)
+        {
+            MySqlClientConnection c = new MySqlClientConnection(new SettingsHandle(), Host, Port, Database, User, password, false, null, 0, null, null, null);
+            c.ApplyConnectionSettings();
+            return c;
+        }
+
+        private int Execute(string sql, params string[] nameValues)
+        {
+            QueryContext statement = new QueryContext(sql, 1, connection);
+            for (int i = 0; i < nameValues.Length; i += 2)
+            {
+                statement.O(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
+            }
+            return statement.S();
+        }
+
+        private List<string> Column(string sql, int column, params string[] nameValues)
+        {
+            QueryContext statement = new QueryContext(sql, 1, connection);
+            for (int i = 0; i < nameValues.Length; i += 2)
+            {
+                statement.O(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
+            }
+            MySqlResultSet rows = statement.c();
+            List<string> values = new List<string>();
+            while (rows.Next())
+            {
+                values.Add((string)rows.GetValue(column, FieldType.String));
+            }
+            rows.Close();
+            return values;
+        }
+
+        [Fact]
+        public void SelectWithAParameterFindsTheRowItsValueNames()
+        {
+            Execute("INSERT INTO " + table + " (name, qty) VALUES (@name, 1)", "name", "O'Brien \\ Co");
+            Execute("INSERT INTO " + table + " (name, qty) VALUES (@name, 2)", "name", "other");
+
+            List<string> names = Column("SELECT name FROM " + table + " WHERE name = @name", 0, "name", "O'Brien \\ Co");
+
+            Assert.Equal(new[] { "O'Brien \\ Co" }, names);
+        }
+
+        [Fact]
+        public void InsertUpdateAndDeleteReportTheRowsTheyTouched()
+        {
+            Assert.Equal(1, Execute("INSERT INTO " + table + " (name, qty) VALUES ('a', 1)"));
+            Assert.Equal(2, Execute("INSERT INTO " + table + " (name, qty) VALUES ('b', 2), ('c', 3)"));
+            Assert.Equal(2, Execute("UPDATE " + table + " SET qty = qty + 10 WHERE qty >= ?", "p1", "2"));
+            Assert.Equal(3, Execute("DELETE FROM " + table));
+        }
+
+        [Fact]
+        public void TheAddInsInformationSchemaQueryListsTheDatabasesTables()
+        {
+            // DataProvider/MySQL.vb, DataObjects: TABLE_NAME is the third column of INFORMATION_SCHEMA.TABLES.
+            List<string> tables = Column("SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA=@schema ", 2, "schema", Database);
+
+            Assert.Contains(table, tables);
+        }
+
+        [Fact]
+        public void AServerErrorCarriesTheServersMessage()
+        {
+            Exception error = Assert.ThrowsAny<Exception>(() => Execute("SELECT * FROM no_such_table_here"));
+
+            Assert.Contains("no_such_table_here", error.Message);
+        }
+
+        [Fact]
+        public void AWrongPasswordIsRefusedWithTheServersMessage()
+        {
+            Exception error = Assert.ThrowsAny<Exception>(() => Open(Password + "-wrong"));
+
+            Assert.Contains("Access denied for user '" + User + "'", error.Message);
+        }
+    }
+}
