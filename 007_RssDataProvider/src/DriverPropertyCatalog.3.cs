@@ -11,11 +11,6 @@ namespace RssDataProvider
         /// </summary>
         object IEnumerator.Current => throw new NotSupportedException();
 
-        int index;
-        int count;
-        private readonly string[] sourceValues;
-        private bool includeAll;
-
         public bool MoveNext()
         {
             bool result;

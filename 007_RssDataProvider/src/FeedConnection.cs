@@ -12,6 +12,7 @@ namespace RssDataProvider
         private readonly ConfigReader settings = new ConfigReader();
         private ItemList<ConfigReader> columns;
         private string tableName;
+        private bool schemaWritten;
 
         public FeedConnection(RSSConnectionStringBuilder builder)
         {
@@ -27,6 +28,18 @@ namespace RssDataProvider
         }
 
         public ConfigReader Settings => settings;
+
+        /// <summary>What opening does: with GenerateSchemaFiles=OnStart, the schema file is written.</summary>
+        public void Start()
+        {
+            if (StringUtil2.EqualsIgnoreCase(settings.Get("GenerateSchemaFiles"), "OnStart")) WriteSchema();
+        }
+
+        private void WriteSchema()
+        {
+            Run(new CreateSchemaProcedure(), null);
+            schemaWritten = true;
+        }
 
         public string GetConnectionProperty(string name) => settings.Get(name);
 
@@ -69,6 +82,8 @@ namespace RssDataProvider
         public ItemList<ConfigReader> GetFeed()
         {
             GetColumns();
+            // With GenerateSchemaFiles=OnUse, the first query writes the schema file.
+            if (!schemaWritten && StringUtil2.EqualsIgnoreCase(settings.Get("GenerateSchemaFiles"), "OnUse")) WriteSchema();
             return Run(new GetFeedProcedure(), null);
         }
     }

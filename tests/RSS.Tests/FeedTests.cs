@@ -82,5 +82,24 @@ namespace RSS.Tests
                 Assert.Equal(DBNull.Value, data.Rows[1]["MediaThumbnailURL"]);
             }
         }
+
+        [Fact]
+        public void FirstQueryWritesTheSchemaFileWhenAskedOnUse()
+        {
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "rss-schema-" + Guid.NewGuid().ToString("N"));
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss") + ";GenerateSchemaFiles=OnUse;Location=" + folder))
+            {
+                Assert.False(System.IO.Directory.Exists(folder));
+                ReadFirstView(connection);
+
+                System.Xml.XmlDocument schema = new System.Xml.XmlDocument();
+                schema.Load(System.IO.Path.Combine(folder, "Local_News_Today.rsd"));
+                System.Xml.XmlElement enclosure = (System.Xml.XmlElement)schema.SelectSingleNode("//attr[@name='EnclosureUrl']");
+                Assert.Equal("item/enclosure/@url", enclosure.GetAttribute("xpath"));
+                Assert.Equal("true", ((System.Xml.XmlElement)schema.SelectSingleNode("//attr[@name='title']")).GetAttribute("key"));
+            }
+            System.IO.Directory.Delete(folder, true);
+        }
     }
 }

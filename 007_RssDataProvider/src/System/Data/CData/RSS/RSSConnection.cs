@@ -105,6 +105,7 @@ namespace System.Data.CData.RSS
             try
             {
                 feed = new FeedConnection(ConnectionStringBuilder);
+                feed.Start();
             }
             catch (Exception e)
             {
