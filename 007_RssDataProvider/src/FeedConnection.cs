@@ -47,7 +47,7 @@ namespace RssDataProvider
         public ItemList<ConfigReader> Run(IOperation operation, ConfigReader inputs)
         {
             ResultRows rows = new ResultRows();
-            ConfigSource context = new ConfigSource(inputs ?? new ConfigReader(), rows);
+            ConfigSource context = new ConfigSource(ConfigSource.WithDefaults(operation, inputs), rows);
             context.SetObject("_connection", settings);
             if (columns != null) context.SetObject("_columns", columns);
             operation.Execute(context);

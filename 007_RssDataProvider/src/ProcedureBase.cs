@@ -77,10 +77,6 @@ namespace RssDataProvider
                     }
                 }
             }
-            if (StringUtil2.IsNullOrEmpty(this.m_cOps.Get("method")))
-            {
-                this.m_cOps.Push("method", "GET");
-            }
             if (StringUtil2.EqualsIgnoreCase(this.Connection.GetConnectionProperty("Format"), "ATOM"))
             {
                 ChannelPath = "/feed/";

@@ -214,13 +214,48 @@ namespace RssDataProvider
         /// <summary>Runs an operation on the given inputs; each row it pushes goes to the sink.</summary>
         public void Exec(IOperation operation, ConfigReader inputs, IResultSink rows)
         {
-            operation.Execute(new ConfigSource(inputs, rows, objects));
+            operation.Execute(new ConfigSource(WithDefaults(operation, inputs), rows, objects));
         }
 
         /// <summary>Runs an operation on the given inputs; its rows become this context's rows.</summary>
         public void ExecOut(IOperation operation, ConfigReader inputs)
         {
-            operation.Execute(new ConfigSource(inputs, sink, objects));
+            operation.Execute(new ConfigSource(WithDefaults(operation, inputs), sink, objects));
+        }
+
+        private static readonly Dictionary<Type, ConfigReader> defaults = new Dictionary<Type, ConfigReader>();
+        private static readonly System.Text.RegularExpressions.Regex inputTag = new System.Text.RegularExpressions.Regex(
+            @"<input\s+name=(['""]?)(?<name>[^'""\s>]+)\1(?<rest>[^>]*)>");
+        private static readonly System.Text.RegularExpressions.Regex defaultAttribute = new System.Text.RegularExpressions.Regex(
+            @"\bdef(ault)?=(['""])(?<value>.*?)\2");
+
+        /// <summary>
+        /// The inputs, with each input the operation's description declares with a default
+        /// (default='...' or def='...') and that is not given filled in with it.
+        /// </summary>
+        internal static ConfigReader WithDefaults(IOperation operation, ConfigReader inputs)
+        {
+            ConfigReader declared;
+            lock (defaults)
+            {
+                if (!defaults.TryGetValue(operation.GetType(), out declared))
+                {
+                    declared = new ConfigReader();
+                    foreach (System.Text.RegularExpressions.Match m in inputTag.Matches(operation.GetDescription() ?? ""))
+                    {
+                        string name = m.Groups["name"].Value;
+                        System.Text.RegularExpressions.Match d = defaultAttribute.Match(m.Groups["rest"].Value);
+                        if (d.Success && name.IndexOf('*') < 0 && declared.CB(name) == 0) declared.Push(name, d.Groups["value"].Value);
+                    }
+                    defaults[operation.GetType()] = declared;
+                }
+            }
+            ConfigReader result = new ConfigReader(inputs ?? new ConfigReader());
+            foreach (string name in declared.GetNames())
+            {
+                if (result.CB(name) == 0) result.Push(name, declared.Get(name));
+            }
+            return result;
         }
     }
 
