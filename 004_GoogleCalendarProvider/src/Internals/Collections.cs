@@ -18,6 +18,10 @@ namespace GoogleCalendarProvider {
 		public int K() { return Count; }
 		public T yO(int index) { return this[index]; }
 		public T[] a() { return ToArray(); }
+		public void v(IEnumerable<T> items) { AddRange(items); }
+		public int Size() { return Count; }
+		public T Get(int index) { return this[index]; }
+		public void Set(int index, T value) { this[index] = value; }
 		public T[] p(Type elementType) { return ToArray(); }
 	}
 
