@@ -1,70 +1,16 @@
-Imports System.Reflection
 Imports DP2010.DataPointFramework.Utils
 
 ''' <summary>
-''' What the ribbon's buttons do. Each dialog is filled from the settings class it edits (the
-''' presentation, the slide or the selected shape, all kept in tags), shown, and on OK its values
-''' are written back to that class.
+''' What the ribbon's buttons do. Each button opens the dialog or runs the action it names;
+''' EventHandler.2.vb holds that work, and a button whose work is not in the build says so.
 ''' </summary>
-Friend Module EventHandler
-
-    ''' <summary>
-    ''' Copies each property that Source and Target both declare, by name. A value one side refuses
-    ''' is skipped.
-    ''' </summary>
-    Private Sub CopyProperties(ByVal Source As Object, ByVal Target As Object)
-        Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
-        For Each TargetProperty As PropertyInfo In Target.GetType.GetProperties(Flags)
-            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags Or BindingFlags.IgnoreCase)
-            If SourceProperty Is Nothing OrElse Not SourceProperty.CanRead OrElse Not TargetProperty.CanWrite Then Continue For
-            If SourceProperty.GetIndexParameters.Length > 0 OrElse TargetProperty.GetIndexParameters.Length > 0 Then Continue For
-            Try
-                TargetProperty.SetValue(Target, SourceProperty.GetValue(Source, Nothing), Nothing)
-            Catch ex As Exception
-                LogMessageToFile("EventHandler: " & TargetProperty.Name & " not copied: " & ex.Message)
-            End Try
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Shows a shape dialog over the settings of the selected shape: the data inputs first, then
-    ''' the shape's settings, then Loaded. On OK the settings go back into the shape's tags.
-    ''' </summary>
-    Private Sub EditShape(ByVal Dialog As Form, ByVal Settings As Object)
-        Dim Pres As PowerPoint.Presentation = ActivePresentation()
-        Dim PresProps As New Presentation(Pres, DPFW.DataServer)
-        If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
-        Dim Inputs As New Dictionary(Of String, Object) From {
-            {"DataServer", DPFW.DataServer}, {"DataServerName", PresProps.Name},
-            {"DataConnections", PresProps.DataConnections}, {"Shape", SelectedShape()}}
-        For Each Input As KeyValuePair(Of String, Object) In Inputs
-            Dim P As PropertyInfo = Dialog.GetType.GetProperty(Input.Key, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
-            If Not P Is Nothing AndAlso P.CanWrite Then P.SetValue(Dialog, Input.Value, Nothing)
-        Next
-        CopyProperties(Settings, Dialog)
-        Dim Loaded As MethodInfo = Dialog.GetType.GetMethod("Loaded", Type.EmptyTypes)
-        If Not Loaded Is Nothing Then Loaded.Invoke(Dialog, Nothing)
-        If Dialog.ShowDialog() = DialogResult.OK Then CopyProperties(Dialog, Settings)
-    End Sub
-
-    ''' <summary>
-    ''' The selected shape, or Nothing after telling the user to select one.
-    ''' </summary>
-    Private Function ShapeToEdit() As PowerPoint.Shape
-        Dim Shp As PowerPoint.Shape = SelectedShape()
-        If Shp Is Nothing Then MsgBox("Select one shape on the slide first.", MsgBoxStyle.Information, _ProgramName)
-        Return Shp
-    End Function
-
-    Private Function ActiveSlideIndex() As Integer
-        Return Globals.DataPoint.Application.ActiveWindow.View.Slide.SlideIndex
-    End Function
+Partial Friend Module EventHandler
 
     ''' <summary>
     ''' For a button whose dialog is not part of this build.
     ''' </summary>
     Private Sub NotAvailable(ByVal What As String)
-        MsgBox(What & " is not available in this build: its dialog is missing.", MsgBoxStyle.Information, _ProgramName)
+        MsgBox(What & " is not available in this build: its dialog or action is not part of it yet.", MsgBoxStyle.Information, _ProgramName)
     End Sub
 
     Private Function NoPresentation() As Boolean
@@ -75,119 +21,103 @@ Friend Module EventHandler
         Return False
     End Function
 
-#Region "Presentation"
+    Partial Private Sub ShowPresentationProperties(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonPresentationProperties()
-        If NoPresentation() Then Exit Sub
-        Dim PresProps As New Presentation(ActivePresentation(), DPFW.DataServer)
-        Dim f As New PresentationProperties
-        CopyProperties(PresProps, f)
-        If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, PresProps)
+        Dim Done As Boolean = False
+        ShowPresentationProperties(Done)
+        If Not Done Then NotAvailable("Presentation properties")
+    End Sub
+
+    Partial Private Sub ShowPresentationInspect(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonPresentationInspect()
-        If NoPresentation() Then Exit Sub
-        Dim f As New PresentationInspect
-        f.Inspect(ActivePresentation(), DPFW.DataServer)
-        f.ShowDialog()
+        Dim Done As Boolean = False
+        ShowPresentationInspect(Done)
+        If Not Done Then NotAvailable("Inspect")
     End Sub
 
-    ''' <summary>
-    ''' Saves a copy of the presentation with its data filled in.
-    ''' </summary>
+    Partial Private Sub ShowPresentationSnapshot(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonPresentationSnapshot()
-        If NoPresentation() Then Exit Sub
-        Try
-            Dim Snap As New Runtime.Snapshot
-            Snap.GenerateSnapshot(Globals.DataPoint.Application, ActivePresentation(), DPFW.DataServer, False, True)
-        Catch ex As Exception
-            LogMessageToFile("Snapshot error: " & ex.Message)
-            MsgBox("Snapshot failed: " & ex.Message, MsgBoxStyle.Exclamation, _ProgramName)
-        End Try
+        Dim Done As Boolean = False
+        ShowPresentationSnapshot(Done)
+        If Not Done Then NotAvailable("Snapshot")
+    End Sub
+
+    Partial Private Sub ShowPresentationSnapshotSaveAs(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonPresentationSnapshotSaveAs()
-        If NoPresentation() Then Exit Sub
-        Dim f As New SnapshotGenerationSaveAs
-        f.ShowDialog()
+        Dim Done As Boolean = False
+        ShowPresentationSnapshotSaveAs(Done)
+        If Not Done Then NotAvailable("Snapshot Save As")
     End Sub
-#End Region
 
-#Region "Connections"
+    Partial Private Sub ShowConnections(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonConnections()
-        If NoPresentation() Then Exit Sub
-        Dim PresProps As New Presentation(ActivePresentation(), DPFW.DataServer)
-        Dim f As New Connections
-        f.DataConnections = PresProps.DataConnections
-        If f.ShowDialog() = DialogResult.OK Then PresProps.DataConnections = f.DataConnections
+        Dim Done As Boolean = False
+        ShowConnections(Done)
+        If Not Done Then NotAvailable("The connections list")
     End Sub
 
-    ''' <summary>
-    ''' Shows the progress dialog for the presentation's connections; its OK runs the refresh, and
-    ''' the data server's work events drive its rows.
-    ''' </summary>
+    Partial Private Sub ShowConnectionsRefreshData(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonConnectionsRefreshData()
-        If NoPresentation() Then Exit Sub
-        Dim PresProps As New Presentation(ActivePresentation(), DPFW.DataServer)
-        If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
-        Dim f As New OpenConnections
-        f.DataServer = DPFW.DataServer
-        f.DataConnections = PresProps.DataConnections
-        AddHandler DPFW.DataServer.WorkStarts, AddressOf f.WorkStarts
-        AddHandler DPFW.DataServer.WorkStopsWithSuccess, AddressOf f.WorkStopsWithSuccess
-        AddHandler DPFW.DataServer.WorkStopsWithError, AddressOf f.WorkStopsWithError
-        AddHandler DPFW.DataServer.Busy, AddressOf f.Busy
-        Try
-            f.ShowDialog()
-        Finally
-            RemoveHandler DPFW.DataServer.WorkStarts, AddressOf f.WorkStarts
-            RemoveHandler DPFW.DataServer.WorkStopsWithSuccess, AddressOf f.WorkStopsWithSuccess
-            RemoveHandler DPFW.DataServer.WorkStopsWithError, AddressOf f.WorkStopsWithError
-            RemoveHandler DPFW.DataServer.Busy, AddressOf f.Busy
-        End Try
+        Dim Done As Boolean = False
+        ShowConnectionsRefreshData(Done)
+        If Not Done Then NotAvailable("Refresh")
     End Sub
-#End Region
 
-#Region "Slide"
+    Partial Private Sub ShowSlideProperties(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonSlideProperties()
-        If NoPresentation() Then Exit Sub
-        Dim SlideProps As New Slide(ActivePresentation(), ActiveSlideIndex(), "")
-        Dim f As New SlideProperties
-        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataConnections
-        CopyProperties(SlideProps, f)
-        f.Loaded()
-        If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, SlideProps)
+        Dim Done As Boolean = False
+        ShowSlideProperties(Done)
+        If Not Done Then NotAvailable("Slide properties")
+    End Sub
+
+    Partial Private Sub ShowSlideScrolling(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonSlideScrolling()
-        If NoPresentation() Then Exit Sub
-        Dim SlideProps As New Slide(ActivePresentation(), ActiveSlideIndex(), "")
-        Dim f As New SlideScrolling
-        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataConnections
-        f.Slide = Globals.DataPoint.Application.ActiveWindow.View.Slide
-        f.OnSlideMaster = False
-        f.SlideDataConnections = SlideProps.SlideDataConnections
-        f.Loaded()
-        If f.ShowDialog() = DialogResult.OK Then SlideProps.SlideDataConnections = f.SlideDataConnections
+        Dim Done As Boolean = False
+        ShowSlideScrolling(Done)
+        If Not Done Then NotAvailable("Slide scrolling")
     End Sub
-#End Region
 
-#Region "Shapes"
+    Partial Private Sub ShowShapesTable(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonShapesTable()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapeTable, New Design.Table(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesTable(Done)
+        If Not Done Then NotAvailable("Table")
+    End Sub
+
+    Partial Private Sub ShowShapesChart(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesChart()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapeChart, New Design.Chart(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesChart(Done)
+        If Not Done Then NotAvailable("Chart")
+    End Sub
+
+    Partial Private Sub ShowShapesGraph(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesGraph()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapeGraph, New Design.Graph(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesGraph(Done)
+        If Not Done Then NotAvailable("Graph")
     End Sub
 
     ''' <summary>
@@ -197,32 +127,40 @@ Friend Module EventHandler
         ButtonShapesGraph()
     End Sub
 
+    Partial Private Sub ShowShapesImage(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonShapesImage()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapeImage, New Design.Image(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesImage(Done)
+        If Not Done Then NotAvailable("Picture")
+    End Sub
+
+    Partial Private Sub ShowShapesWebImage(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesWebImage()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapeWebImage, New Design.WebsiteImage(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesWebImage(Done)
+        If Not Done Then NotAvailable("Web URL")
+    End Sub
+
+    Partial Private Sub ShowShapesMeter(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesMeter()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        If Not New Design.Shape(ActivePresentation(), Shp, "").CanBeMeter() Then
-            MsgBox("This shape cannot be turned into a meter.", MsgBoxStyle.Information, _ProgramName)
-            Exit Sub
-        End If
-        EditShape(New ShapeMeter, New Design.Meter(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesMeter(Done)
+        If Not Done Then NotAvailable("Meter")
+    End Sub
+
+    Partial Private Sub ShowShapesPointer(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesPointer()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        EditShape(New ShapePointer, New Design.Pointer(ActivePresentation(), Shp, ""))
+        Dim Done As Boolean = False
+        ShowShapesPointer(Done)
+        If Not Done Then NotAvailable("Pointer")
     End Sub
 
     Public Sub ButtonShapesTextbox()
@@ -253,70 +191,60 @@ Friend Module EventHandler
         NotAvailable("Paste")
     End Sub
 
-    ''' <summary>
-    ''' Removes the DataPoint settings from the selected shape.
-    ''' </summary>
+    Partial Private Sub ShowShapesClear(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonShapesClear()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").Clear()
+        Dim Done As Boolean = False
+        ShowShapesClear(Done)
+        If Not Done Then NotAvailable("Clear")
+    End Sub
+
+    Partial Private Sub ShowShapesPlus1(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesPlus1()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberPlusOne()
+        Dim Done As Boolean = False
+        ShowShapesPlus1(Done)
+        If Not Done Then NotAvailable("+1")
+    End Sub
+
+    Partial Private Sub ShowShapesMinus1(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesMinus1()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberMinusOne()
+        Dim Done As Boolean = False
+        ShowShapesMinus1(Done)
+        If Not Done Then NotAvailable("-1")
+    End Sub
+
+    Partial Private Sub ShowShapesSetRowNumber(ByVal Row As Double, ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesSetRowNumber(ByVal Row As Double)
-        Dim Shp As PowerPoint.Shape = SelectedShape()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").SetRowNumber(Row)
+        Dim Done As Boolean = False
+        ShowShapesSetRowNumber(Row, Done)
+        If Not Done Then NotAvailable("The row box")
     End Sub
 
-    ''' <summary>
-    ''' Steps the shape's column through the columns of its connection's data.
-    ''' </summary>
-    Private Function ShapeColumns(ByVal Shp As PowerPoint.Shape) As DataColumnCollection
-        Dim Pres As PowerPoint.Presentation = ActivePresentation()
-        Dim Settings As Object
-        Select Case New Design.Shape(Pres, Shp, "").ShapeType
-            Case Design.Shape.enumShapeType.Audio : Settings = New Design.Audio(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Image : Settings = New Design.Image(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Meter : Settings = New Design.Meter(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Pointer : Settings = New Design.Pointer(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Object : Settings = New Design.Object(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Textbox : Settings = New Design.Textbox(Pres, Shp, "")
-            Case Design.Shape.enumShapeType.Video : Settings = New Design.Video(Pres, Shp, "")
-            Case Else : Return Nothing
-        End Select
-        Dim PresProps As New Presentation(Pres, DPFW.DataServer)
-        If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
-        Return DPFW.DataServer.GetData(PresProps.Name, Settings.DataConnectionID).Columns
-    End Function
+    Partial Private Sub ShowShapesColumnPlus1(ByRef Done As Boolean)
+    End Sub
 
     Public Sub ButtonShapesColumnPlus1()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Dim Columns As DataColumnCollection = ShapeColumns(Shp)
-        If Not Columns Is Nothing Then Call New Design.Shape(ActivePresentation(), Shp, "").ColumnPlusOne(Columns)
+        Dim Done As Boolean = False
+        ShowShapesColumnPlus1(Done)
+        If Not Done Then NotAvailable("+C")
+    End Sub
+
+    Partial Private Sub ShowShapesColumnMinus1(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesColumnMinus1()
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Dim Columns As DataColumnCollection = ShapeColumns(Shp)
-        If Not Columns Is Nothing Then Call New Design.Shape(ActivePresentation(), Shp, "").ColumnMinusOne(Columns)
+        Dim Done As Boolean = False
+        ShowShapesColumnMinus1(Done)
+        If Not Done Then NotAvailable("-C")
     End Sub
-#End Region
 
-#Region "Miscellaneous"
     Public Sub ButtonDPSettings()
         NotAvailable("Settings")
     End Sub
@@ -347,6 +275,5 @@ Friend Module EventHandler
     Public Sub ButtonMiscCheckForUpdates()
         OpenWebsite(_OEM_CheckForUpdates)
     End Sub
-#End Region
 
 End Module
