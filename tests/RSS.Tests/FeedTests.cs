@@ -101,5 +101,36 @@ namespace RSS.Tests
             }
             System.IO.Directory.Delete(folder, true);
         }
+
+        [Fact]
+        public void FeedIsReadThroughASocks5FirewallWithItsUserAndPassword()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (LocalSocks5Server firewall = new LocalSocks5Server("fwuser", "fwpass"))
+            using (RSSConnection connection = Open("timeout=30;firewall type=SOCKS5;firewall server=127.0.0.1;firewall port=" + firewall.Port
+                + ";firewall user=fwuser;firewall password=fwpass;uri=" + server.Url("/news.rss") + ";format=RSS;Other='UserAgent=RssTests/1.0'"))
+            {
+                DataTable data = ReadFirstView(connection);
+
+                Assert.Equal(new[] { "First story", "Second story" }, data.Rows.Cast<DataRow>().Select(r => (string)r["title"]).ToArray());
+                Assert.NotEmpty(firewall.Destinations);
+                Assert.All(firewall.Destinations, d => Assert.Equal(new Uri(server.Url("/")).Authority, d));
+                Assert.All(firewall.Users, u => Assert.Equal("fwuser", u));
+                Assert.All(server.UserAgents, a => Assert.Equal("RssTests/1.0", a));
+            }
+        }
+
+        [Fact]
+        public void FirewallThatRefusesTheUserFailsTheRead()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (LocalSocks5Server firewall = new LocalSocks5Server("fwuser", "fwpass"))
+            using (RSSConnection connection = Open("firewall type=SOCKS5;firewall server=127.0.0.1;firewall port=" + firewall.Port
+                + ";firewall user=fwuser;firewall password=wrong;uri=" + server.Url("/news.rss")))
+            {
+                Assert.Throws<RSSException>(() => connection.GetSchema("TABLES"));
+                Assert.Empty(server.Paths);
+            }
+        }
     }
 }

@@ -161,7 +161,7 @@ namespace RssDataProvider
     }
 
     /// <summary>One HTTP exchange.</summary>
-    internal class ChannelHost
+    internal partial class ChannelHost
     {
         private readonly HttpRequestOptions options;
         private IContentSink sink;
@@ -183,6 +183,12 @@ namespace RssDataProvider
         /// <summary>Sends the request with the method and hands the response to the listener.</summary>
         public void Get(string method)
         {
+            string firewall = options.Setting("firewall_type");
+            if (!StringUtil2.IsNullOrEmpty(firewall) && !StringUtil2.EqualsIgnoreCase(firewall, "NONE"))
+            {
+                GetThroughFirewall(StringUtil2.IfEmpty(method, "GET"), firewall.ToUpperInvariant());
+                return;
+            }
             request = (HttpWebRequest)WebRequest.Create(options.GetUrl());
             request.Method = StringUtil2.IfEmpty(method, "GET");
             int timeout = StringUtil2.ToInt(options.Setting("timeout"), 60);
@@ -268,11 +274,6 @@ namespace RssDataProvider
 
         private void SetProxy()
         {
-            string firewall = options.Setting("firewall_type");
-            if (!StringUtil2.IsNullOrEmpty(firewall) && !StringUtil2.EqualsIgnoreCase(firewall, "NONE"))
-            {
-                throw new RequestException("The firewall type " + firewall + " is not supported by this build.");
-            }
             string server = options.Setting("proxy_server");
             if (!StringUtil2.IsNullOrEmpty(server))
             {
