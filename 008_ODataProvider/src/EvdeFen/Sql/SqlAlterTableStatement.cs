@@ -28,7 +28,7 @@ namespace EvdeFen.Sql
         /// set to the table name itself; identifier[0] and identifier[1] are passed through as the
         /// qualifiers.
         /// </summary>
-        public SqlAlterTableStatement(SqlLiteralFormatter tokenizer, IDialect dialectProcessor) : base(dialectProcessor)
+        public SqlAlterTableStatement(SqlTokenizer tokenizer, IDialect dialectProcessor) : base(dialectProcessor)
         {
             tokenizer.Expect("TABLE");
             _hasIfExists = ParseHelper.IfExistsExists(tokenizer);
@@ -100,7 +100,7 @@ namespace EvdeFen.Sql
         /// NextKeyword only peeks at the token, and Next consumes it. After each optional keyword
         /// the token is peeked again, so the following check sees the next token.
         /// </summary>
-        private void ParseOptions(SqlLiteralFormatter tokenizer)
+        private void ParseOptions(SqlTokenizer tokenizer)
         {
             SqlToken keyword = tokenizer.NextKeyword();
             if (keyword.Equals("ADD"))

@@ -1,0 +1,107 @@
+using System;
+
+namespace EvdeFen.Sql
+{
+    /// <summary>
+    /// Writes statements and expressions back to SQL text. CreateBuilder gives the builder of a
+    /// dialect ("Sqlite", "MySQL", or the general one); the rebuild options say how identifiers,
+    /// parameters and limits are written. The subclasses are in SqlBuilder.cs.
+    /// </summary>
+    public abstract class SqlBuilder
+    {
+        public const string DEFAULT_DIALECT = "Sqlite";
+        public const string MYSQL_DIALECT = "MySQL";
+
+        private readonly IDialect _dialect;
+        internal readonly SqlRebuilder _builder;
+        private SqlStatement _statement;
+
+        protected SqlBuilder(IDialect dialect)
+        {
+            _dialect = dialect;
+            _builder = new SqlRebuilder(dialect);
+            if (dialect != null && dialect.GetRebuildOptions() != null)
+                _builder.SetRebuildOption(dialect.GetRebuildOptions().Clone());
+        }
+
+        /// <summary>The builder of the general dialect.</summary>
+        public static SqlBuilder CreateBuilder()
+        {
+            return new GenernalSqlBuilder(null);
+        }
+
+        /// <summary>The builder of a dialect by name ("Sqlite", "MySQL"); another name gives the general builder.</summary>
+        public static SqlBuilder CreateBuilder(string dialect)
+        {
+            if (string.Equals(dialect, DEFAULT_DIALECT, StringComparison.OrdinalIgnoreCase) || string.Equals(dialect, "SQLite", StringComparison.OrdinalIgnoreCase))
+                return new SqliteSqlBuilder();
+            if (string.Equals(dialect, MYSQL_DIALECT, StringComparison.OrdinalIgnoreCase))
+                return new MySQLSqlBuilder();
+            return CreateBuilder();
+        }
+
+        public static SqlBuilder CreateBuilder(IDialect dialect)
+        {
+            return new GenernalSqlBuilder(dialect);
+        }
+
+        public virtual string GetDialect()
+        {
+            return DEFAULT_DIALECT;
+        }
+
+        public IDialect GetDialectProcessor()
+        {
+            return _dialect;
+        }
+
+        public abstract SqlBuilder Clone();
+
+        public RebuildOptions GetBuildOptions()
+        {
+            return _builder.GetRebuildOption();
+        }
+
+        public void SetBuildOptions(RebuildOptions options)
+        {
+            _builder.SetRebuildOption(options);
+        }
+
+        /// <summary>Sets the statement that Build() writes.</summary>
+        public void SetStatement(SqlStatement statement)
+        {
+            _statement = statement;
+        }
+
+        public string Build()
+        {
+            return Build(_statement);
+        }
+
+        public string Build(SqlStatement statement)
+        {
+            return _builder.Build(statement);
+        }
+
+        public string BuildExpr(SqlExpression expression)
+        {
+            return _builder.BuildExpr(expression);
+        }
+
+        public string BuildCriteria(SqlConditionNode criteria)
+        {
+            return _builder.BuildExpr(criteria);
+        }
+
+        public string BuildTable(SqlTable table)
+        {
+            return _builder.BuildTable(table);
+        }
+
+        /// <summary>The name in brackets, a closing bracket doubled.</summary>
+        internal static string QuoteName(string name)
+        {
+            return RebuildOptions.Default.QuoteIdentifier(name ?? "");
+        }
+    }
+}

@@ -1,0 +1,20 @@
+namespace EvdeFen.Sql
+{
+    /// <summary>A column of CREATE TABLE or ALTER TABLE: name, type with its size and scale, and constraints.</summary>
+    public class SqlColumnDefinition : ISqlCloneable
+    {
+        public string ColumnName;
+        public string DataType;
+        public string ColumnSize;
+        public string Scale;
+        public bool IsKey;
+        public bool IsNullable = true;
+        public bool IsAutoIncrement;
+        public string DefaultValue;
+
+        public object Clone()
+        {
+            return MemberwiseClone();
+        }
+    }
+}

@@ -1,0 +1,30 @@
+namespace EvdeFen.Sql
+{
+    /// <summary>A column named by its name, possibly qualified by a table.</summary>
+    public class SqlGeneralColumn : SqlColumn
+    {
+        public SqlGeneralColumn(string columnName) : base(null, columnName, null, null)
+        {
+        }
+
+        public SqlGeneralColumn(string columnName, SqlExpression valueExpr) : base(null, columnName, null, valueExpr)
+        {
+        }
+
+        public SqlGeneralColumn(string columnName, string alias, SqlExpression valueExpr) : base(null, columnName, alias, valueExpr)
+        {
+        }
+
+        public SqlGeneralColumn(SqlTable table, string columnName) : base(table, columnName, null, null)
+        {
+        }
+
+        public SqlGeneralColumn(SqlTable table, string columnName, SqlExpression valueExpr) : base(table, columnName, null, valueExpr)
+        {
+        }
+
+        public SqlGeneralColumn(SqlTable table, string columnName, string alias, SqlExpression valueExpr) : base(table, columnName, alias, valueExpr)
+        {
+        }
+    }
+}

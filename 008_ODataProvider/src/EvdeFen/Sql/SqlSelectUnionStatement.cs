@@ -1,0 +1,64 @@
+namespace EvdeFen.Sql
+{
+    /// <summary>
+    /// Two queries joined by UNION, UNION ALL, EXCEPT or INTERSECT. Its columns and table are the
+    /// left query's; its ORDER BY, LIMIT and OFFSET apply to the whole.
+    /// </summary>
+    public class SqlSelectUnionStatement : SqlQueryStatement
+    {
+        private SqlQueryStatement _left;
+        private SqlQueryStatement _right;
+        private UnionType _unionType;
+
+        public SqlSelectUnionStatement(IDialect dialectProcessor, SqlQueryStatement left, UnionType unionType, SqlQueryStatement right) : base(dialectProcessor)
+        {
+            _left = left;
+            _unionType = unionType;
+            _right = right;
+        }
+
+        public SqlQueryStatement GetLeft()
+        {
+            return _left;
+        }
+
+        public SqlQueryStatement GetRight()
+        {
+            return _right;
+        }
+
+        public UnionType GetUnionType()
+        {
+            return _unionType;
+        }
+
+        public override SqlTable GetTable()
+        {
+            return _left.GetTable();
+        }
+
+        public override string GetTableName()
+        {
+            return _left.GetTableName();
+        }
+
+        public override SqlCollection<SqlColumn> GetColumns()
+        {
+            return _left.GetColumns();
+        }
+
+        public override void Accept(ISqlQueryVisitor visitor)
+        {
+            visitor.Visit(this);
+            _left.Accept(visitor);
+            _right.Accept(visitor);
+        }
+
+        public override object Clone()
+        {
+            SqlSelectUnionStatement copy = new SqlSelectUnionStatement(dialectProcessor, (SqlQueryStatement)_left.Clone(), _unionType, (SqlQueryStatement)_right.Clone());
+            copy.Copy(this);
+            return copy;
+        }
+    }
+}
