@@ -17,7 +17,7 @@ namespace SshTransport
 
 	public static IDataAccess CreateDataAccess(IDataConnection c, DataAccessOptions d)
 	{
-	  ConnectionHolder holder = new ConnectionHolder((ConnectionContext2)(Object)c);
+	  ConnectionHolder holder = new ConnectionHolder((DataConnectionHandle)(Object)c);
 
 	  MySqlDataAccess dataAccess = new MySqlDataAccess(holder);
 

@@ -73,6 +73,23 @@ namespace SshTransport
 			return new DateTimeHelper(parsed.Year, parsed.Month, parsed.Day);
 		}
 
+		private DateTimeHelper(DateTime value)
+		{
+			this.value = value;
+		}
+
+		/// <summary>Reads a date and time in any of the invariant forms (ISO "2020-01-02 03:04:05" among them).</summary>
+		public static DateTimeHelper q(string text)
+		{
+			return new DateTimeHelper(DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.None));
+		}
+
+		/// <summary>The value written in the given format.</summary>
+		public string hh(string format)
+		{
+			return value.ToString(format, CultureInfo.InvariantCulture);
+		}
+
 		public DateTime ToDateTime() { return value; }
 
 		public override string ToString() { return value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture); }

@@ -97,13 +97,6 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Maps table names to schemas for the connection (set through MySQLConnection.SetSchemaDefinition).
-	/// </summary>
-	internal class SchemaDefinitionBase
-	{
-	}
-
-	/// <summary>
 	/// A connection string that was opened, with the builder made from it.
 	/// </summary>
 	internal sealed class ConnectionInfo

@@ -37,6 +37,21 @@ namespace SshTransport
 			return (value != null && int.TryParse(value.Trim(), out result)) ? result : defaultValue;
 		}
 
+		/// <summary>The number a setting gives, or the default when it gives none.</summary>
+		public static int nQ(string value, int defaultValue) { return ParseInt(value, defaultValue); }
+
+		/// <summary>The true/false a setting gives, or the default when it gives none.</summary>
+		public static bool nU(string value, bool defaultValue) { return ParseBool(value, defaultValue); }
+
+		/// <summary>The parts of a text between separators, trimmed; null for null text.</summary>
+		public static string[] nz(string value, string separator)
+		{
+			if (value == null) return null;
+			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
+			for (int i = 0; i < parts.Length; i++) parts[i] = parts[i].Trim();
+			return parts;
+		}
+
 		/// <summary>Formats a template with {0}-style placeholders.</summary>
 		public static string iK(string template, string[] args) { return args == null ? template : string.Format(template, args); }
 

@@ -8,7 +8,7 @@ namespace SshTransport
 	/// OK, error, column-definition, row and prepare-OK packets, and the prepared-statement
 	/// commands. Packets handed in here start with their 4-byte header (3-byte length, sequence).
 	/// </summary>
-	internal class PacketParser
+	internal partial class PacketParser
 	{
 		/// <summary>Largest packet the client accepts (max_allowed_packet can only lower it).</summary>
 		public static long MaxPacketSize = 1073741824L;
@@ -253,6 +253,27 @@ namespace SshTransport
 				case 255: return 1;
 				default: return 16;
 			}
+		}
+
+		/// <summary>
+		/// ColumnInfo data type of a MySQL type code as ProtocolHelper.GetColumnTypeCode gives it
+		/// (unsigned types shifted by 500).
+		/// </summary>
+		public static int D(int type)
+		{
+			bool unsigned = type >= 500 && type < 600;
+			return l(unsigned ? type - 500 : type, 0, unsigned, false);
+		}
+
+		/// <summary>
+		/// MySQL type code of an INFORMATION_SCHEMA data type name, as GetColumnTypeCode maps it;
+		/// binary[0] is set for the binary and blob types.
+		/// </summary>
+		public static int V(string typeName, bool[] binary)
+		{
+			string name = (typeName ?? "").ToUpperInvariant();
+			binary[0] = name.Contains("BLOB") || name.Contains("BINARY");
+			return ProtocolHelper.GetColumnTypeCode(name, false);
 		}
 
 		/// <summary>.NET type name of a MySQL column type.</summary>

@@ -5,14 +5,16 @@ namespace SshTransport
 	/// <summary>
 	/// One statement run on a client connection: kind 1 is SQL text (SqlStatement), kind 4 a
 	/// stored-procedure call (CallStatement) whose text is the procedure name. O binds an input
-	/// value by name, q registers an output parameter, c runs the statement and returns its
-	/// result, S runs it and returns the affected rows, y prepares it on the server.
+	/// value by name, q registers an output parameter, m records the statement type, c runs the
+	/// statement and returns its result, S runs it and returns the affected rows, y prepares it on
+	/// the server; l and O(batch) run it once per parameter set of a batch.
 	/// </summary>
 	internal class QueryContext
 	{
 		private readonly MySqlClientConnection connection;
 		private readonly SqlStatement statement;
 		private readonly int kind;
+		private EvdeFen.Sql.StatementType statementType;
 
 		public QueryContext(string sql, int kind, MySqlClientConnection connection)
 		{
@@ -30,6 +32,42 @@ namespace SshTransport
 		public void q(string name)
 		{
 			statement.AddParameter(2, FieldType.UNDEFINED, name, null);
+		}
+
+		public void m(EvdeFen.Sql.StatementType type)
+		{
+			statementType = type;
+		}
+
+		/// <summary>Clears the bound parameters before a batch is run.</summary>
+		public void l()
+		{
+			statement.ResetParameters();
+		}
+
+		/// <summary>
+		/// Sends the statement once per parameter set of the batch, in one write, and records each
+		/// reply's affected rows or error in the batch.
+		/// </summary>
+		public void O(ResponseReader batch)
+		{
+			CharsetSettings charset = connection.GetSession().GetResultCharset();
+			for (int i = 0; i < batch.O(); i++)
+			{
+				statement.ResetParameters();
+				EvdeFen.Sql.QueryParameterCollection parameters = batch.Get(i);
+				for (int j = 0; parameters != null && j < parameters.Size(); j++)
+				{
+					EvdeFen.Sql.QueryParameter parameter = parameters.Get(j);
+					statement.AddParameter(1, FieldType.UNDEFINED, parameter.GetName(), parameter.GetValueAsString());
+				}
+				statement.resolvedText.S();
+				statement.ResolveSql(false);
+				PacketWriter writer = new PacketWriter();
+				ProtocolHelper.WriteQueryCommand(statement.EncodeIdentifiers(statement.resolvedText.V()), charset, writer);
+				batch.l().WriteBytes(writer.BuildPacket(0));
+			}
+			statement.ReadResponses(batch);
 		}
 
 		public MySqlResultSet c()

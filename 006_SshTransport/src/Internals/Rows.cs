@@ -48,6 +48,13 @@ namespace SshTransport
 	}
 
 	/// <summary>
+	/// Maps table names to schemas for the connection (set through MySQLConnection.SetSchemaDefinition).
+	/// </summary>
+	internal class SchemaDefinitionBase
+	{
+	}
+
+	/// <summary>
 	/// Table and procedure scripts a provider carries for its schema. The MySQL provider reads its
 	/// schema from the server, so it carries none.
 	/// </summary>

@@ -77,6 +77,14 @@ namespace SshTransport
 			return i;
 		}
 
+		/// <summary>The next token, left unread.</summary>
+		public SqlToken LookaheadToken2()
+		{
+			int saved = position;
+			try { return NextToken(); }
+			finally { position = saved; }
+		}
+
 		public SqlToken NextToken()
 		{
 			int i = SkipBlanks(position);

@@ -1,0 +1,102 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// A result made by the provider itself: rows of values by column name and a count of
+	/// affected rows (what an INSERT, UPDATE or DELETE returns). GetMetadata gives the columns of
+	/// the subclass (none here).
+	/// </summary>
+	internal class ResultSetBase : IResultSet
+	{
+		private readonly ParameterCollection<ColumnMeta> rows;
+		private readonly int rowsAffected;
+		private int current = -1;
+
+		public ResultSetBase(ParameterCollection<ColumnMeta> rows, int rowsAffected)
+		{
+			this.rows = rows ?? new ParameterCollection<ColumnMeta>();
+			this.rowsAffected = rowsAffected;
+		}
+
+		protected virtual ColumnInfo[] GetColumns() { return new ColumnInfo[0]; }
+
+		public bool Previous() { if (current <= 0) return false; current--; return true; }
+		public bool Next() { if (current + 1 >= rows.Count) { current = rows.Count; return false; } current++; return true; }
+		public bool Absolute(int row) { if (row < 0 || row >= rows.Count) return false; current = row; return true; }
+		public void Close() { current = rows.Count; }
+		public ColumnInfo[] GetMetadata() { return GetColumns(); }
+		public int GetColumnCount() { return GetColumns().Length; }
+		public int GetRowsAffected() { return rowsAffected; }
+		public void AddNextPageWatcher(INextPageWatcher watcher) { }
+
+		public object GetValue(int colIndex)
+		{
+			ColumnInfo[] columns = GetColumns();
+			return rows[current].hu(columns[colIndex].GetColumnName());
+		}
+
+		public object GetValue(int colIndex, int dataType) { return GetValue(colIndex); }
+	}
+
+	/// <summary>
+	/// Columns of one kind: f counts them, K gives one, m tells whether one is set.
+	/// </summary>
+	internal class TypedColumnSource<T> : List<T> where T : class
+	{
+		public TypedColumnSource() { }
+		public TypedColumnSource(T[] items) { if (items != null) AddRange(items); }
+
+		public int f() { return Count; }
+		public T K(int index) { return this[index]; }
+		public bool m(int index) { return this[index] != null; }
+	}
+
+	/// <summary>
+	/// The columns of a table or result.
+	/// </summary>
+	internal class ColumnInfoSet : TypedColumnSource<ColumnInfo>
+	{
+		public ColumnInfoSet() { }
+		public ColumnInfoSet(ColumnInfo[] columns) : base(columns) { }
+	}
+
+	/// <summary>
+	/// One statement of a batch with its parameter sets (V adds one, O counts them), the packets
+	/// that run them (l) and, per set, the rows it touched (P) and its error (l(i)), recorded by K as
+	/// the replies come in.
+	/// </summary>
+	internal sealed class ResponseReader
+	{
+		private readonly QueryContext statement;
+		private readonly SqlParser parser;
+		private readonly List<QueryParameterCollection> parameterSets = new List<QueryParameterCollection>();
+		private readonly List<int> counts = new List<int>();
+		private readonly List<Exception> errors = new List<Exception>();
+		private readonly MemoryBinaryWriter packets = new MemoryBinaryWriter();
+
+		public ResponseReader(QueryContext statement, SqlParser parser)
+		{
+			this.statement = statement;
+			this.parser = parser;
+		}
+
+		public SqlParser A() { return parser; }
+		public QueryContext r() { return statement; }
+		public void V(QueryParameterCollection parameters) { parameterSets.Add(parameters); }
+		public int O() { return parameterSets.Count; }
+		public QueryParameterCollection Get(int index) { return parameterSets[index]; }
+		public BinaryWriterBase l() { return packets; }
+
+		public void K(int updateCount, Exception error)
+		{
+			counts.Add(updateCount);
+			errors.Add(error);
+		}
+
+		public int P(int index) { return index < counts.Count ? counts[index] : 0; }
+		public Exception l(int index) { return index < errors.Count ? errors[index] : null; }
+	}
+}
