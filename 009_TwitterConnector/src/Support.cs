@@ -264,6 +264,12 @@ namespace Twitter.Connector
             return store;
         }
 
+        /// <summary>The columns of a table, from its schema script ("Tweets": TWEETS.RSD).</summary>
+        public EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
+        {
+            return ColumnResolver.FromScript(SchemaCatalog.Instance().Lookup(table + ".RSD"), catalog, schema, table);
+        }
+
         private sealed class StateStore : IStateStore
         {
             private readonly Dictionary<string, IValueHolder> values = new Dictionary<string, IValueHolder>(StringComparer.OrdinalIgnoreCase);

@@ -123,8 +123,8 @@ namespace Twitter.Connector{
           else {
             // Each filter becomes a pair of numbered parameter:name#/parameter:value# entries,
             // kept in matching order.
-            SqlOptions.T(true);
-            ItemBag filters = SqlOptions.q(Query.GetStatement(), Parameters, new ColumnSource(columns));
+            SqlOptions.SetDetailedTranslation(true);
+            ItemBag filters = SqlOptions.TranslateStatement(Query.GetStatement(), Parameters, new ColumnSource(columns));
             Cursor cursor = filters.C();
             while (cursor.LH()){
               string name = (string)cursor.Lg();
@@ -367,7 +367,7 @@ namespace Twitter.Connector{
       /// filter itself, the smaller of the existing limit and the query LIMIT is kept.
       /// </summary>
       private void ApplyRowLimit() {
-        if (!this.SqlOptions.f()) {
+        if (!this.SqlOptions.IsPushdownSupported()) {
           this.RowLimit = 0;
         } else if (this.Query.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
           if (!this.Connection.bx("supportenhancedsql", true) || this.Query.GetSelect().GetCriteria() == null) {
@@ -389,7 +389,7 @@ namespace Twitter.Connector{
       /// value under the given key.
       /// </summary>
       private void ApplyIdFilters(string key) {
-        ItemBag filters = this.SqlOptions.q(this.Query.GetStatement(), this.Parameters, new ColumnSource(this.columns));
+        ItemBag filters = this.SqlOptions.TranslateStatement(this.Query.GetStatement(), this.Parameters, new ColumnSource(this.columns));
         Cursor cursor = filters.C();
         while (cursor.LH()) {
           string name = (string)cursor.Lg();
