@@ -234,7 +234,7 @@ namespace SshTransport
       {
         int count = GetColumnCount();
 
-        metadata = new MetaInfo[count];
+        metadata = new ColumnInfo[count];
 
         // One name map is shared by every column in this build.
         NameMap names = new NameMap();
@@ -546,7 +546,7 @@ namespace SshTransport
     #endregion
 
     #region Conversion methods
-    private MetaInfo BuildColumnInfo(NameMap names, int index, ColumnMetadata column)
+    private ColumnInfo BuildColumnInfo(NameMap names, int index, ColumnMetadata column)
     {
       string tableName = column.tableName;
 
@@ -700,7 +700,11 @@ namespace SshTransport
       properties.Add("ProviderType");
       properties.Add("" + column.GetMySqlType());
 
-      return new MetaInfo(index, label, name, originalTable, alias, catalog, schema, dataType, 0, size, precision, scale, false, false, false, !column.IsNotNull(), column.IsAutoIncrement(), column.IsPrimaryKey(), column.IsAutoIncrement(), null, null, properties);
+      global::SharePointProvider.RequestParameters extra = new global::SharePointProvider.RequestParameters();
+      for (int i = 0; i + 1 < properties.Count; i += 2)
+        extra.Add(properties[i], properties[i + 1]);
+
+      return new ColumnInfo(index, null, catalog, schema, originalTable, label ?? name, alias, alias, dataType, size, precision, scale, systemType, false, false, false, !column.IsNotNull(), column.IsAutoIncrement(), column.IsPrimaryKey(), column.IsAutoIncrement(), null, null, extra);
     }
 
     protected internal object ReadColumnValue(int k, int type)

@@ -48,9 +48,9 @@ namespace SshTransport
 		public void SetConnectionProperty(string name, string value) { properties.Set(name, value); }
 		public int GetConnectionPropertyAsInt(string name, int defaultValue) { return SecurityHelpers.ParseInt(properties.Get(name), defaultValue); }
 
-		public ValueList<string> ListConnectionPropertyNames()
+		public global::ODataProvider.ValueList<string> ListConnectionPropertyNames()
 		{
-			ValueList<string> names = new ValueList<string>();
+			global::ODataProvider.ValueList<string> names = new global::ODataProvider.ValueList<string>();
 			foreach (string name in properties.Names) names.Add(name);
 			return names;
 		}
@@ -137,13 +137,13 @@ namespace SshTransport
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("COLUMN_NAME");
 				table.Columns.Add("ORDINAL_POSITION", typeof(int)); table.Columns.Add("DATA_TYPE"); table.Columns.Add("IS_NULLABLE", typeof(bool));
 				foreach (ColumnInfo info in GetColumns(r0, r1, r2))
-					table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetColumnName(), info.GetOrdinal(), info.GetDataTypeName(), info.IsNullable());
+					table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetColumnName(), info.GetOrdinal(), info.GetDataTypeName(), info.GetIsNullable());
 			}
 			else if (SecurityHelpers.EqualsIgnoreCase(collection, SchemaCollections.Procedures))
 			{
 				table.Columns.Add("SPECIFIC_CATALOG"); table.Columns.Add("SPECIFIC_SCHEMA"); table.Columns.Add("SPECIFIC_NAME");
 				foreach (SpInfo info in GetProcedures(r0, r1, r2))
-					table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetSpName());
+					table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetProcedureName());
 			}
 			else
 			{
@@ -184,7 +184,7 @@ namespace SshTransport
 
 		public string GetCatalogName() { return handle.GetCatalogName(); }
 		public string GetSchemaName() { return handle.GetSchemaName(); }
-		public ValueList<string> ListConnectionPropertyNames() { return handle.ListConnectionPropertyNames(); }
+		public global::ODataProvider.ValueList<string> ListConnectionPropertyNames() { return handle.ListConnectionPropertyNames(); }
 		public string GetConnectionProperty(string name) { return handle.GetConnectionProperty(name); }
 		public void SetConnectionProperty(string name, string value) { handle.SetConnectionProperty(name, value); }
 		public TableInfo[] GetTables(string catalog, string schema, string table) { return handle.GetTables(catalog, schema, table); }

@@ -18,7 +18,7 @@ namespace SshTransport
 		{
 			for (int i = 0; i < Count; i++)
 			{
-				if (string.Equals(this[i].GetName(), name, StringComparison.OrdinalIgnoreCase)) return i;
+				if (string.Equals(this[i].GetParameterName(), name, StringComparison.OrdinalIgnoreCase)) return i;
 			}
 			return -1;
 		}
@@ -110,5 +110,28 @@ namespace SshTransport
 	internal static class CapabilityCatalog
 	{
 		public static readonly string aya = "*";
+	}
+}
+
+namespace SshTransport
+{
+	internal static class SqlTableQuoting
+	{
+		/// <summary>
+		/// The table's full name with each part quoted: catalog, schema and name joined by '.',
+		/// parts that are not set left out, a quote inside a part doubled ("db.proc" gives `db`.`proc`).
+		/// </summary>
+		public static string GetFullName(this EvdeFen.Sql.SqlTable table, char quote)
+		{
+			System.Text.StringBuilder text = new System.Text.StringBuilder();
+			foreach (string part in new string[] { table.GetCatalog(), table.GetSchema(), table.GetName() })
+			{
+				if (string.IsNullOrEmpty(part)) continue;
+				if (text.Length > 0) text.Append('.');
+				string q = quote.ToString();
+				text.Append(q).Append(part.Replace(q, q + q)).Append(q);
+			}
+			return text.ToString();
+		}
 	}
 }

@@ -62,3 +62,13 @@ namespace SshTransport
 	{
 	}
 }
+
+namespace SshTransport
+{
+	/// <summary>
+	/// A result that is read by the provider's data access (MySqlResultSet).
+	/// </summary>
+	internal interface IResultReader
+	{
+	}
+}

@@ -179,7 +179,7 @@ namespace System.Data.CData.MySQL
 			for (int i = 0; i < columns.Length; i++)
 			{
 				ColumnInfo c = columns[i];
-				table.Rows.Add(GetName(i), i, c.GetColumnSize(), (short)c.GetPrecision(), (short)c.GetScale(), GetFieldType(i), c.IsNullable(), c.IsKey(), c.GetTableName(), c.GetColumnName());
+				table.Rows.Add(GetName(i), i, c.GetColumnSize(), (short)c.GetPrecision(), (short)c.GetScale(), GetFieldType(i), c.GetIsNullable(), c.GetIsKey(), c.GetTableName(), c.GetColumnName());
 			}
 			return table;
 		}
