@@ -97,7 +97,7 @@ namespace MySQL.Tests
         {
             Assert.Equal(1, Execute("INSERT INTO " + table + " (name, qty) VALUES ('a', 1)"));
             Assert.Equal(2, Execute("INSERT INTO " + table + " (name, qty) VALUES ('b', 2), ('c', 3)"));
-            Assert.Equal(2, Execute("UPDATE " + table + " SET qty = qty + 10 WHERE qty >= ?", "p1", "2"));
+            Assert.Equal(2, Execute("UPDATE `" + table + "` SET `qty` = `qty` + 10 WHERE `qty` >= ?", "p1", "2"));
             Assert.Equal(3, Execute("DELETE FROM " + table));
         }
 

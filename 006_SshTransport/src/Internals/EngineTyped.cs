@@ -135,3 +135,15 @@ namespace SshTransport
 		}
 	}
 }
+
+namespace SshTransport
+{
+	internal static class SqlTokenKinds
+	{
+		/// <summary>True for a parameter token ('?' or '@name').</summary>
+		public static bool IsParameter(this EvdeFen.Sql.SqlToken token)
+		{
+			return token.Kind == EvdeFen.Sql.TokenKind.Parameter;
+		}
+	}
+}
