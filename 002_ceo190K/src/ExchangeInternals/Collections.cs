@@ -14,6 +14,18 @@ namespace ceo190K {
 		public int f() { return Count; }
 		/// <summary>The entries as an array of the given element type.</summary>
 		public T[] m(Type elementType) { return ToArray(); }
+		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
+		public Cursor C() { return new Cursor(ToArray()); }
+
+		internal sealed class Cursor : IDisposable {
+			private readonly T[] items;
+			private int index = -1;
+
+			public Cursor(T[] items) { this.items = items; }
+			public bool MoveNext() { return ++index < items.Length; }
+			public T get_Current() { return items[index]; }
+			public void Dispose() { }
+		}
 	}
 
 	/// <summary>
@@ -34,6 +46,12 @@ namespace ceo190K {
 		public TValue E(TKey key) {
 			object value = base[key];
 			return value == null ? default(TValue) : (TValue)value;
+		}
+		/// <summary>Removes a key and returns the value it had.</summary>
+		public TValue o(TKey key) {
+			TValue value = E(key);
+			base.Remove(key);
+			return value;
 		}
 		public TValue tk(TKey key, TValue value) {
 			object previous = base[key];

@@ -31,6 +31,10 @@ namespace ceo190K {
 		public static string C(ItP value, int begin, int end) {
 			return V(value.ToString(), begin, end);
 		}
+		/// <summary>Splits on a separator text.</summary>
+		public static string[] m(string value, string separator) {
+			return value.Split(new string[] { separator }, StringSplitOptions.None);
+		}
 		public static bool I(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
@@ -88,6 +92,23 @@ namespace ceo190K {
 		}
 		public static string Md(string name) {
 			return name == null ? null : name.ToLowerInvariant();
+		}
+		/// <summary>Replaces every occurrence of a text.</summary>
+		public static string Oy(string value, string oldText, string newText) {
+			return value.Replace(oldText, newText);
+		}
+		/// <summary>Escapes a value for an XML attribute.</summary>
+		public static string fl(string value) {
+			return System.Security.SecurityElement.Escape(value ?? "");
+		}
+		/// <summary>The output name of a column: its name, empty when there is none.</summary>
+		public static string fb(string name) {
+			return name ?? "";
+		}
+		/// <summary>A trimmed setting; with trimSlash a trailing '/' is dropped too.</summary>
+		public static string tg(string value, bool trimSlash) {
+			value = (value ?? "").Trim();
+			return trimSlash ? value.TrimEnd('/') : value;
 		}
 		public static string mb(string format, params object[] args) {
 			return string.Format(CultureInfo.InvariantCulture, format, args);

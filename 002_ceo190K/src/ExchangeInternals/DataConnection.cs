@@ -1,0 +1,159 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Reflection;
+using EvdeFen.Sql;
+using ODataProvider;
+using SharePointProvider;
+
+namespace ceo190K {
+	/// <summary>
+	/// The provider's data connection: its connection properties (names without case), and the
+	/// tables the part ships as data (Tables/*.txt, one line per column: name, type, flags,
+	/// FieldURI, response path, FieldIndex), which GetTables and GetColumns report.
+	/// </summary>
+	internal class Nb : IDataConnection {
+		private readonly Dictionary<string, string> properties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+		private static readonly Dictionary<string, ColumnInfo[]> tables = LoadTables();
+		/// <summary>The row limit of a trial licence; -1 when there is none.</summary>
+		internal int awu = -1;
+
+		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
+		internal void S(IOj values) {
+			foreach (string key in values.Keys()) {
+				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
+			}
+		}
+
+		public string GetConnectionProperty(string name) {
+			string value;
+			return name != null && properties.TryGetValue(name, out value) ? value : "";
+		}
+
+		public void SetConnectionProperty(string name, string value) {
+			properties[name] = value;
+		}
+
+		public ValueList<string> ListConnectionPropertyNames() {
+			return new ValueList<string>(properties.Keys);
+		}
+
+		/// <summary>A property read as an integer, with a default.</summary>
+		internal int G(string name, int defaultValue) {
+			return AL.tm(GetConnectionProperty(name), defaultValue);
+		}
+
+		/// <summary>A property read as a boolean, with a default.</summary>
+		internal bool eP(string name, bool defaultValue) {
+			return AL.tH(GetConnectionProperty(name), defaultValue);
+		}
+
+		public string GetCatalogName() {
+			return "CData";
+		}
+
+		public string GetSchemaName() {
+			return "Exchange";
+		}
+
+		public TableInfo[] GetTables(string catalog, string schema, string table) {
+			List<TableInfo> found = new List<TableInfo>();
+			foreach (string name in tables.Keys) {
+				if (AL.fM(table) || ItW.I(name, table)) {
+					found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), name, "TABLE", null, "", false, null));
+				}
+			}
+			return found.ToArray();
+		}
+
+		public TableInfo[] GetViews(string catalog, string schema, string view) {
+			return new TableInfo[0];
+		}
+
+		/// <summary>The columns of a table; an unknown table is an error.</summary>
+		public ColumnInfo[] GetColumns(string catalog, string schema, string table) {
+			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
+				if (ItW.I(entry.Key, table)) {
+					return entry.Value;
+				}
+			}
+			throw new bA("", XI.u("The table [{0}] does not exist.", table));
+		}
+
+		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
+			return new SpInfo[0];
+		}
+
+		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) {
+			return new SpParameterInfo[0];
+		}
+
+		public object GetDbOption(DbOptions option) {
+			return null;
+		}
+
+		public void RegisterFunction(IFunction function) {
+		}
+
+		public IFunctionResolver GetFunctionResolver(SqlStatement statement) {
+			return null;
+		}
+
+		public ILogger GetLogger() {
+			return null;
+		}
+
+		private static Dictionary<string, ColumnInfo[]> LoadTables() {
+			Dictionary<string, ColumnInfo[]> loaded = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
+			Assembly assembly = typeof(Nb).Assembly;
+			const string prefix = "ceo190K.Tables.";
+			foreach (string resource in assembly.GetManifestResourceNames()) {
+				if (!resource.StartsWith(prefix) || !resource.EndsWith(".txt")) {
+					continue;
+				}
+				string table = resource.Substring(prefix.Length, resource.Length - prefix.Length - 4);
+				using (StreamReader reader = new StreamReader(assembly.GetManifestResourceStream(resource))) {
+					loaded[table] = ReadTable(table, reader);
+				}
+			}
+			return loaded;
+		}
+
+		/// <summary>Reads one table definition; lines starting with '#' are comments.</summary>
+		internal static ColumnInfo[] ReadTable(string table, TextReader reader) {
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			string line;
+			while ((line = reader.ReadLine()) != null) {
+				if (line.Trim().Length == 0 || line.StartsWith("#")) {
+					continue;
+				}
+				string[] cells = line.Split('\t');
+				string name = cells[0];
+				string type = Cell(cells, 1);
+				string flags = Cell(cells, 2);
+				RequestParameters extra = new RequestParameters();
+				extra.Add("other:fieldURI", Cell(cells, 3));
+				extra.Add("other:xPath", Cell(cells, 4));
+				extra.Add("other:fieldIndex", Cell(cells, 5));
+				bool key = flags.Contains("key");
+				bool readOnly = flags.Contains("readonly");
+				columns.Add(new ColumnInfo(columns.Count, null, "CData", "Exchange", table, null, name, null, DataType(type), type == "string" || type == "aggregate" ? 2000 : 0, 0, 0, type, false, true, false, !key, readOnly, key, false, "", "", extra));
+			}
+			return columns.ToArray();
+		}
+
+		private static string Cell(string[] cells, int index) {
+			return index < cells.Length ? cells[index].Trim() : "";
+		}
+
+		private static int DataType(string type) {
+			switch (type) {
+				case "datetime": return ColumnInfo.DATA_TYPE_TIMESTAMP;
+				case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
+				case "int": return ColumnInfo.DATA_TYPE_INTEGER;
+				default: return ColumnInfo.DATA_TYPE_VARCHAR;
+			}
+		}
+	}
+}
