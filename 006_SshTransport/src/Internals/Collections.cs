@@ -31,6 +31,7 @@ namespace SshTransport
 		public int U() { return Count; }
 		public TItem Jh(int index) { return this[index]; }
 		public TItem[] T(Type type) { return ToArray(); }
+		public TItem[] r() { return ToArray(); }
 	}
 
 	/// <summary>
