@@ -237,7 +237,7 @@ namespace Twitter.Connector
     /// The connection as the operations see it: its properties (names without regard to case)
     /// and the store of values kept between its queries.
     /// </summary>
-    internal class ConnectionInfo
+    internal partial class ConnectionInfo
     {
         private readonly Dictionary<string, string> properties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         private readonly StateStore store = new StateStore();
@@ -253,6 +253,11 @@ namespace Twitter.Connector
             properties[name] = value;
         }
 
+        internal IEnumerable<string> PropertyNames()
+        {
+            return properties.Keys;
+        }
+
         /// <summary>A property as a boolean, def when it is empty.</summary>
         public bool bx(string name, bool def)
         {
@@ -264,11 +269,6 @@ namespace Twitter.Connector
             return store;
         }
 
-        /// <summary>The columns of a table, from its schema script ("Tweets": TWEETS.RSD).</summary>
-        public EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
-        {
-            return ColumnResolver.FromScript(SchemaCatalog.Instance().Lookup(table + ".RSD"), catalog, schema, table);
-        }
 
         private sealed class StateStore : IStateStore
         {
