@@ -167,7 +167,7 @@ namespace SshTransport {
         sshClientCertSubject = value;
       } else if (option.EqualsIgnoreCase("SSHClientCertType")) {
         sshClientCertType = ParseCertStoreType(value);
-      } else if (option.EqualsIgnoreCase("firewallhost")) {
+      } else if (option.EqualsIgnoreCase("firewallserver")) {
         firewallHost.SetText(value);
       } else if (option.EqualsIgnoreCase("firewalluser")) {
         firewallUser.SetText(value);

@@ -47,9 +47,13 @@ namespace MySQL.Tests
             connection.Close();
         }
 
-        private static MySqlClientConnection Open(string password)
+        private static MySqlClientConnection Open(string password, params string[] options)
         {
             MySqlClientConnection c = new MySqlClientConnection(new SettingsHandle(), Host, Port, Database, User, password, false, null, 0, null, null, null);
+            for (int i = 0; i < options.Length; i += 2)
+            {
+                c.SetOption(options[i], options[i + 1]);
+            }
             c.ApplyConnectionSettings();
             return c;
         }
@@ -116,6 +120,25 @@ namespace MySQL.Tests
             Exception error = Assert.ThrowsAny<Exception>(() => Execute("SELECT * FROM no_such_table_here"));
 
             Assert.Contains("no_such_table_here", error.Message);
+        }
+
+        [Fact]
+        public void UseSslRunsTheSessionOverTls()
+        {
+            // .ci/run starts the server with a certificate; SSLServerCert "*" accepts it.
+            MySqlClientConnection secure = Open(Password, "useSSL", "true", "SSLServerCert", "*");
+            try
+            {
+                QueryContext statement = new QueryContext("SHOW SESSION STATUS LIKE 'Ssl_cipher'", 1, secure);
+                MySqlResultSet rows = statement.c();
+                Assert.True(rows.Next());
+                Assert.False(string.IsNullOrEmpty((string)rows.GetValue(1, FieldType.String)));
+                rows.Close();
+            }
+            finally
+            {
+                secure.Close();
+            }
         }
 
         [Fact]

@@ -65,7 +65,8 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The TCP client under TcpConnection2: connects to the remote host and port (P(true)), sends
+	/// The TCP client under TcpConnection2: connects to the remote host and port (P(true)), directly
+	/// or through a firewall (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5), sends
 	/// (m, k), hands every block it receives to the listener's OnDataIn from a reader thread, and
 	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (x), using the
 	/// framework's SslStream. Settings: n host, O port, w mode, S timeout (seconds), A "name=value"
@@ -183,12 +184,9 @@ namespace SshTransport
 
 		private void Open()
 		{
-			if (!string.IsNullOrEmpty(firewallHost))
-			{
-				throw new NotSupportedException("Firewall " + firewallHost + ":" + firewallPort + " (type " + firewallType + ")");
-			}
+			bool viaFirewall = !string.IsNullOrEmpty(firewallHost) && firewallType != 0;
 			client = new TcpClient(useIPv6 ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork);
-			IAsyncResult pending = client.BeginConnect(host, port, null, null);
+			IAsyncResult pending = viaFirewall ? client.BeginConnect(firewallHost, FirewallPort(), null, null) : client.BeginConnect(host, port, null, null);
 			if (!pending.AsyncWaitHandle.WaitOne(timeout > 0 ? timeout * 1000 : Timeout.Infinite))
 			{
 				client.Close();
@@ -197,11 +195,141 @@ namespace SshTransport
 			client.EndConnect(pending);
 			client.NoDelay = true;
 			stream = client.GetStream();
+			if (viaFirewall)
+			{
+				client.ReceiveTimeout = timeout > 0 ? timeout * 1000 : 0;
+				if (firewallType == 1) ConnectHttpTunnel();
+				else if (firewallType == 2) ConnectSocks4();
+				else ConnectSocks5();
+				client.ReceiveTimeout = 0;
+			}
 			connected = true;
 			listener.OnConnected(0, "OK");
 			reader = new Thread(ReadLoop);
 			reader.IsBackground = true;
 			reader.Start();
+		}
+
+		/// <summary>The firewall port, or the usual port of its type (80 for a tunnel, 1080 for SOCKS).</summary>
+		private int FirewallPort()
+		{
+			return firewallPort > 0 ? firewallPort : (firewallType == 1 ? 80 : 1080);
+		}
+
+		private void ReadFully(byte[] buffer, int count)
+		{
+			int read = 0;
+			while (read < count)
+			{
+				int n = stream.Read(buffer, read, count - read);
+				if (n <= 0) throw new IOException("The firewall closed the connection.");
+				read += n;
+			}
+		}
+
+		/// <summary>HTTP CONNECT through a tunnelling proxy, with Basic credentials when a firewall user is set.</summary>
+		private void ConnectHttpTunnel()
+		{
+			string target = (host.IndexOf(':') >= 0 ? "[" + host + "]" : host) + ":" + port;
+			System.Text.StringBuilder request = new System.Text.StringBuilder();
+			request.Append("CONNECT ").Append(target).Append(" HTTP/1.1\r\nHost: ").Append(target).Append("\r\n");
+			if (!string.IsNullOrEmpty(firewallUser))
+			{
+				string credentials = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(firewallUser + ":" + firewallPassword));
+				request.Append("Proxy-Authorization: Basic ").Append(credentials).Append("\r\n");
+			}
+			request.Append("\r\n");
+			byte[] bytes = System.Text.Encoding.ASCII.GetBytes(request.ToString());
+			stream.Write(bytes, 0, bytes.Length);
+			// Reads the reply header up to the blank line; only a 2xx status opens the tunnel.
+			System.Text.StringBuilder reply = new System.Text.StringBuilder();
+			byte[] one = new byte[1];
+			while (!reply.ToString().EndsWith("\r\n\r\n"))
+			{
+				ReadFully(one, 1);
+				reply.Append((char)one[0]);
+			}
+			string status = reply.ToString().Split('\n')[0].Trim();
+			string[] parts = status.Split(' ');
+			if (parts.Length < 2 || !parts[1].StartsWith("2"))
+			{
+				throw new IOException("The firewall refused the tunnel: " + status);
+			}
+		}
+
+		/// <summary>SOCKS4a CONNECT: the host name is sent for the proxy to resolve.</summary>
+		private void ConnectSocks4()
+		{
+			System.IO.MemoryStream request = new System.IO.MemoryStream();
+			request.WriteByte(4);
+			request.WriteByte(1);
+			request.WriteByte((byte)(port >> 8));
+			request.WriteByte((byte)port);
+			request.Write(new byte[] { 0, 0, 0, 1 }, 0, 4);
+			byte[] user = System.Text.Encoding.ASCII.GetBytes(firewallUser ?? "");
+			request.Write(user, 0, user.Length);
+			request.WriteByte(0);
+			byte[] name = System.Text.Encoding.ASCII.GetBytes(host);
+			request.Write(name, 0, name.Length);
+			request.WriteByte(0);
+			byte[] bytes = request.ToArray();
+			stream.Write(bytes, 0, bytes.Length);
+			byte[] reply = new byte[8];
+			ReadFully(reply, 8);
+			if (reply[1] != 90)
+			{
+				throw new IOException("The SOCKS4 firewall refused the connection (code " + reply[1] + ").");
+			}
+		}
+
+		/// <summary>SOCKS5 CONNECT by host name, without authentication or with user name and password.</summary>
+		private void ConnectSocks5()
+		{
+			bool withPassword = !string.IsNullOrEmpty(firewallUser);
+			byte[] greeting = withPassword ? new byte[] { 5, 2, 0, 2 } : new byte[] { 5, 1, 0 };
+			stream.Write(greeting, 0, greeting.Length);
+			byte[] choice = new byte[2];
+			ReadFully(choice, 2);
+			if (choice[1] == 2 && withPassword)
+			{
+				byte[] user = System.Text.Encoding.UTF8.GetBytes(firewallUser);
+				byte[] password = System.Text.Encoding.UTF8.GetBytes(firewallPassword ?? "");
+				byte[] auth = new byte[3 + user.Length + password.Length];
+				auth[0] = 1;
+				auth[1] = (byte)user.Length;
+				Array.Copy(user, 0, auth, 2, user.Length);
+				auth[2 + user.Length] = (byte)password.Length;
+				Array.Copy(password, 0, auth, 3 + user.Length, password.Length);
+				stream.Write(auth, 0, auth.Length);
+				byte[] status = new byte[2];
+				ReadFully(status, 2);
+				if (status[1] != 0) throw new IOException("The SOCKS5 firewall refused the user name or password.");
+			}
+			else if (choice[1] != 0)
+			{
+				throw new IOException("The SOCKS5 firewall offers no usable authentication method.");
+			}
+			byte[] name = System.Text.Encoding.ASCII.GetBytes(host);
+			byte[] request = new byte[7 + name.Length];
+			request[0] = 5;
+			request[1] = 1;
+			request[3] = 3;
+			request[4] = (byte)name.Length;
+			Array.Copy(name, 0, request, 5, name.Length);
+			request[5 + name.Length] = (byte)(port >> 8);
+			request[6 + name.Length] = (byte)port;
+			stream.Write(request, 0, request.Length);
+			byte[] head = new byte[4];
+			ReadFully(head, 4);
+			if (head[1] != 0) throw new IOException("The SOCKS5 firewall refused the connection (code " + head[1] + ").");
+			int rest = head[3] == 1 ? 4 : head[3] == 4 ? 16 : -1;
+			if (rest < 0)
+			{
+				byte[] length = new byte[1];
+				ReadFully(length, 1);
+				rest = length[0];
+			}
+			ReadFully(new byte[rest + 2], rest + 2);
 		}
 
 		/// <summary>Starts TLS on the open connection (SSL start mode EXPLICIT).</summary>
