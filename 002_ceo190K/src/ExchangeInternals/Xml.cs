@@ -10,7 +10,7 @@ namespace ceo190K {
 	/// Turns an XML response into items. P names the repeated element (an absolute path of local
 	/// names, namespaces ignored) and the mappings of absolute paths ("/A/B/C", "/A/B@attr") to
 	/// attribute names; with no mappings and flatten set, every element below the row becomes an
-	/// attribute named "prefix:Child_Grandchild" (attributes as "...@name"). S adds mappings whose
+	/// attribute named "prefix:child_grandchild" in lower case (attributes as "...@name"). S adds mappings whose
 	/// value is the element's XML, E mappings whose value is base64 MIME text. m parses, Y returns
 	/// the items, I publishes them to the context.
 	/// </summary>
@@ -135,14 +135,15 @@ namespace ceo190K {
 				if (childElement == null) {
 					continue;
 				}
-				string childPath = path.Length == 0 ? childElement.LocalName : path + "_" + childElement.LocalName;
+				string local = childElement.LocalName.ToLowerInvariant();
+				string childPath = path.Length == 0 ? local : path + "_" + local;
 				string name = Name(childPath);
 				int count;
 				seen.TryGetValue(childPath, out count);
 				seen[childPath] = ++count;
 				foreach (XmlAttribute attribute in childElement.Attributes) {
 					if (attribute.Prefix != "xmlns" && attribute.LocalName != "xmlns") {
-						item.yc(name + "@" + attribute.LocalName, attribute.Value);
+						item.yc(name + "@" + attribute.LocalName.ToLowerInvariant(), attribute.Value);
 					}
 				}
 				bool leaf = true;

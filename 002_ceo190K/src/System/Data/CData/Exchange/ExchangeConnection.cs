@@ -10,6 +10,7 @@ using System.Threading;
 using System.Transactions;
 using System.Data.CData.Exchange;
 using ceo190K;
+using EvdeFen.ADO.NET.Exchange;
 using System.ComponentModel.Design;
 using System.Drawing.Design;
 using EvdeFen.Sql;

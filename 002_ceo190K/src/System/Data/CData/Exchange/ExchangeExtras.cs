@@ -805,7 +805,7 @@ namespace System.Data.CData.Exchange
 	#endregion 
 }
 
-namespace ceo190K {
+namespace EvdeFen.ADO.NET.Exchange {
 	#region Licensing
 	internal sealed class bEW : LicenseContext {
 		internal Hashtable savedLicenseKeys;
