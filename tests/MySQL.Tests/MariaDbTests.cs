@@ -142,6 +142,24 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AConnectionThroughASocks5FirewallRuns()
+        {
+            using (Socks5Relay firewall = new Socks5Relay())
+            {
+                MySqlClientConnection tunnelled = Open(Password, "FirewallType", "SOCKS5", "FirewallServer", "127.0.0.1", "FirewallPort", firewall.Port.ToString());
+                try
+                {
+                    Assert.Equal(1, firewall.Connections);
+                    Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via firewall', 1)", 1, tunnelled).S());
+                }
+                finally
+                {
+                    tunnelled.Close();
+                }
+            }
+        }
+
+        [Fact]
         public void AWrongPasswordIsRefusedWithTheServersMessage()
         {
             Exception error = Assert.ThrowsAny<Exception>(() => Open(Password + "-wrong"));
