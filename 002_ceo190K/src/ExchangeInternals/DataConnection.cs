@@ -19,6 +19,86 @@ namespace ceo190K {
 		/// <summary>The row limit of a trial licence; -1 when there is none.</summary>
 		internal int awu = -1;
 
+		private bool open;
+		private bool inTransaction;
+		private int isolationLevel;
+		private Wj.Ge log;
+		private Ld schemaDefinition;
+		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
+		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
+
+		public Nb() { }
+
+		/// <summary>A data connection for the given framework (the name is kept for the log).</summary>
+		public Nb(string framework) {
+			properties["framework"] = framework ?? "";
+		}
+
+		/// <summary>Whether the connection is open.</summary>
+		internal bool E() {
+			return open;
+		}
+		internal void Open() {
+			open = true;
+			Log("Open: server=" + GetConnectionProperty("server"));
+		}
+		internal void Close() {
+			open = false;
+			inTransaction = false;
+		}
+		/// <summary>The timeout in seconds (Timeout, 60 by default).</summary>
+		internal int bR() {
+			return G("timeout", 60);
+		}
+		/// <summary>Sets the log handler; null removes it.</summary>
+		internal void u(Wj.Ge handler) {
+			log = handler;
+		}
+		internal void Log(string message) {
+			if (log != null) {
+				log(this, message);
+			}
+		}
+		/// <summary>Sets the schema definitions to read; null clears them.</summary>
+		internal void Y(Ld definitions) {
+			schemaDefinition = definitions;
+		}
+		/// <summary>The isolation level of the next transaction.</summary>
+		internal void W(int level) {
+			isolationLevel = level;
+		}
+		/// <summary>Begins a transaction.</summary>
+		internal void f() {
+			inTransaction = true;
+		}
+		internal void CommitTransaction() {
+			inTransaction = false;
+		}
+		internal void RollbackTransaction() {
+			inTransaction = false;
+		}
+
+		/// <summary>
+		/// Runs a procedure on this connection: its input holds the connection properties, its
+		/// context the connection and the parsed query; returns the rows it publishes.
+		/// </summary>
+		internal IrX[] RunProcedure(IW procedure, SqlParser query) {
+			IrX input = new IrX();
+			foreach (KeyValuePair<string, string> property in properties) {
+				input.yc(property.Key, property.Value);
+			}
+			IKd context = new IKd(input);
+			context.Put("connection", this);
+			context.Put("query", query);
+			procedure.R(context);
+			IrX[] rows = context.Published();
+			LastResult.Clear();
+			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
+				LastResult["@affectedrows"] = rows[rows.Length - 1].nX("@affectedrows");
+			}
+			return rows;
+		}
+
 		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
 		internal void S(IOj values) {
 			foreach (string key in values.Keys()) {

@@ -1,0 +1,230 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.Common;
+using System.Globalization;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>
+	/// The base of the provider's connection: the connection string as given (k), the properties
+	/// set before opening (avo), the data connection (w) and the log and sync-transform handlers.
+	/// Open creates the data connection, runs the licence check (o) and opens it.
+	/// </summary>
+	public abstract class Wj : DbConnection {
+		/// <summary>Receives the provider's log lines.</summary>
+		public delegate void Ge(object sender, string message);
+
+		internal string k = "";
+		internal Nb w;
+		internal IOj avo = new IOj();
+		internal Ge r;
+		internal System.Data.CData.Exchange.SyncTransformEventHandler R;
+		internal System.Data.CData.Exchange.SyncTransformEventHandler t;
+
+		public event Ge Log {
+			add { r += value; }
+			remove { r -= value; }
+		}
+
+		internal abstract DbConnectionStringBuilder ConnString { get; }
+		internal abstract Nb DataConnection { get; }
+		internal abstract void Initialize();
+		/// <summary>The licence check, run on every open.</summary>
+		internal abstract void o();
+
+		/// <summary>Drops the data connection, so that a new connection string takes effect.</summary>
+		internal void E() {
+			if (w != null) {
+				w.Close();
+				w = null;
+			}
+		}
+
+		public override void Open() {
+			if (w == null) {
+				Initialize();
+			}
+			if (r != null) {
+				w.u(r);
+			}
+			o();
+			w.Open();
+		}
+
+		public override void Close() {
+			if (w != null) {
+				w.Close();
+			}
+		}
+
+		internal void CommitTransaction() {
+			DataConnection.CommitTransaction();
+		}
+
+		internal void RollbackTransaction() {
+			DataConnection.RollbackTransaction();
+		}
+
+		/// <summary>The information of the last result, by name.</summary>
+		internal Hashtable H() {
+			return w == null ? new Hashtable() : new Hashtable(w.LastResult);
+		}
+
+		/// <summary>Tests the connection: opens it and runs the TESTCONNECTION procedure.</summary>
+		internal void C() {
+			if (State != ConnectionState.Open) {
+				Open();
+			}
+			w.RunProcedure(new gIX(), null);
+		}
+
+		/// <summary>
+		/// A schema collection as a table: "MetaDataCollections", "Tables" (TABLE_CATALOG,
+		/// TABLE_SCHEMA, TABLE_NAME, TABLE_TYPE) or "Columns"; restrictions filter on catalog,
+		/// schema, table (and column).
+		/// </summary>
+		internal DataTable Q(string collection, string[] restrictions) {
+			if (State != ConnectionState.Open) {
+				Open();
+			}
+			string table = restrictions != null && restrictions.Length > 2 ? restrictions[2] : null;
+			if (AL.tS(collection, "Tables")) {
+				DataTable result = new DataTable("Tables");
+				result.Columns.Add("TABLE_CATALOG");
+				result.Columns.Add("TABLE_SCHEMA");
+				result.Columns.Add("TABLE_NAME");
+				result.Columns.Add("TABLE_TYPE");
+				foreach (TableInfo info in w.GetTables(null, null, table)) {
+					result.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), "BASE TABLE");
+				}
+				return result;
+			}
+			if (AL.tS(collection, "Columns")) {
+				DataTable result = new DataTable("Columns");
+				result.Columns.Add("TABLE_CATALOG");
+				result.Columns.Add("TABLE_SCHEMA");
+				result.Columns.Add("TABLE_NAME");
+				result.Columns.Add("COLUMN_NAME");
+				result.Columns.Add("ORDINAL_POSITION", typeof(int));
+				result.Columns.Add("DATA_TYPE");
+				result.Columns.Add("IS_NULLABLE", typeof(bool));
+				result.Columns.Add("IS_READONLY", typeof(bool));
+				string column = restrictions != null && restrictions.Length > 3 ? restrictions[3] : null;
+				foreach (TableInfo info in w.GetTables(null, null, table)) {
+					foreach (ColumnInfo c in w.GetColumns(null, null, info.GetTableName())) {
+						if (AL.fM(column) || AL.tS(column, c.GetColumnName())) {
+							result.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), c.GetColumnName(), c.GetOrdinal(), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsReadonly());
+						}
+					}
+				}
+				return result;
+			}
+			if (AL.tS(collection, dW.k)) {
+				DataTable result = new DataTable(dW.k);
+				result.Columns.Add("CollectionName");
+				result.Columns.Add("NumberOfRestrictions", typeof(int));
+				result.Rows.Add(dW.k, 0);
+				result.Rows.Add("Tables", 3);
+				result.Rows.Add("Columns", 4);
+				return result;
+			}
+			throw new ArgumentException(XI.u("The schema collection [{0}] is not supported.", collection));
+		}
+
+		/// <summary>Reads or, given "name=value", sets one setting of the data connection; returns its value.</summary>
+		internal string T(VVF config) {
+			Nb connection = DataConnection;
+			if (config.Value != null) {
+				connection.SetConnectionProperty(AL.Md(config.Name), config.Value);
+			}
+			return connection.GetConnectionProperty(AL.Md(config.Name));
+		}
+	}
+
+	/// <summary>A configuration setting given as "name" or "name=value".</summary>
+	internal sealed class VVF {
+		internal readonly string Name;
+		internal readonly string Value;
+
+		public VVF(string config) {
+			int eq = (config ?? "").IndexOf('=');
+			Name = eq < 0 ? (config ?? "").Trim() : config.Substring(0, eq).Trim();
+			Value = eq < 0 ? null : config.Substring(eq + 1).Trim();
+		}
+	}
+
+	/// <summary>The names of the schema collections.</summary>
+	internal static class dW {
+		internal const string k = "MetaDataCollections";
+	}
+
+	/// <summary>The connections' shared entries, by connection string: each keeps its settings (I).</summary>
+	internal sealed class CX {
+		internal DbConnectionStringBuilder I;
+	}
+
+	/// <summary>The pool of connection entries (I gives the one instance).</summary>
+	internal sealed class NN {
+		private static readonly NN instance = new NN();
+		private readonly Dictionary<string, CX> entries = new Dictionary<string, CX>();
+
+		internal static NN I() {
+			return instance;
+		}
+
+		/// <summary>The entry of a connection string; null when none was made.</summary>
+		internal CX I(string connectionString) {
+			lock (entries) {
+				CX entry;
+				return connectionString != null && entries.TryGetValue(connectionString, out entry) ? entry : null;
+			}
+		}
+
+		internal void ClearPool(string connectionString) {
+			lock (entries) {
+				entries.Remove(connectionString ?? "");
+			}
+		}
+
+		internal void ClearAll() {
+			lock (entries) {
+				entries.Clear();
+			}
+		}
+	}
+
+	/// <summary>The language of the provider's messages.</summary>
+	internal static class AV {
+		/// <summary>The language set with Y.</summary>
+		internal static string asi = "en";
+
+		internal static void Y(string language) {
+			asi = language;
+		}
+	}
+
+	/// <summary>The provider's error, as a DbException; L turns any error into one.</summary>
+	internal sealed class bEs : DbException {
+		private bEs(string message, Exception inner) : base(message, inner) { }
+
+		internal static Exception L(Exception error) {
+			if (error is DbException || error is ArgumentException) {
+				return error;
+			}
+			return new bEs(error.Message, error);
+		}
+	}
+
+	/// <summary>The functions registered for every connection.</summary>
+	internal static class Yu {
+		internal static readonly List<IFunction> functions = new List<IFunction>();
+
+		internal static void C(IFunction function) {
+			lock (functions) {
+				functions.Add(function);
+			}
+		}
+	}
+}
