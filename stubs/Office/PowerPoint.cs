@@ -87,8 +87,8 @@ namespace Microsoft.Office.Interop.PowerPoint
             Quitting?.Invoke(this, EventArgs.Empty);
         }
 
-        internal void OnNew(Presentation p) { NewPresentation?.Invoke(p); Activate(p.Windows[1]); AfterNewPresentation?.Invoke(p); }
-        internal void OnOpen(Presentation p) { PresentationOpen?.Invoke(p); Activate(p.Windows[1]); AfterPresentationOpen?.Invoke(p); }
+        internal void OnNew(Presentation p, bool withWindow) { NewPresentation?.Invoke(p); if (withWindow) Activate(p.Windows[1]); AfterNewPresentation?.Invoke(p); }
+        internal void OnOpen(Presentation p, bool withWindow) { PresentationOpen?.Invoke(p); if (withWindow) Activate(p.Windows[1]); AfterPresentationOpen?.Invoke(p); }
         internal bool OnBeforeSave(Presentation p) { bool cancel = false; PresentationBeforeSave?.Invoke(p, ref cancel); return cancel; }
         internal void OnSave(Presentation p) { PresentationSave?.Invoke(p); }
         internal void OnNewSlide(Slide s) { PresentationNewSlide?.Invoke(s); }
@@ -108,7 +108,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             Presentations.Remove(p);
             PresentationCloseFinal?.Invoke(p);
             Presentation next = Presentations.LastOrDefault();
-            if (next != null) Activate(next.Windows[1]);
+            if (next != null && ActiveWindow == null) Activate(next.Windows[1]);
         }
 
         internal void Activate(DocumentWindow w)
@@ -142,7 +142,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             _untitled++;
             var p = new Presentation(_app, "Presentation" + _untitled, "");
             _items.Add(p);
-            _app.OnNew(p);
+            _app.OnNew(p, WithWindow != MsoTriState.msoFalse);
             return p;
         }
 
@@ -156,7 +156,7 @@ namespace Microsoft.Office.Interop.PowerPoint
             p.ReadOnly = ReadOnly;
             p.Saved = MsoTriState.msoTrue;
             _items.Add(p);
-            _app.OnOpen(p);
+            _app.OnOpen(p, WithWindow != MsoTriState.msoFalse);
             return p;
         }
     }
