@@ -1,4 +1,5 @@
 using System;
+using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 using System.Collections.Generic;
 using System.Data;
 using EvdeFen.Sql;
@@ -518,7 +519,7 @@ namespace GoogleCalendarProvider {
       SimpleList<string> l = h.ListConnectionPropertyNames();
       using (ItemEnumerator<string> m = l.L()) {
         for (; m.MoveNext();) {
-          string q = m.get_Current();
+          string q = m.Current;
           // Properties named "intconfig…" are passed on as "name=value" with the 9-character
           // prefix removed. For example, "intconfigfoo" with value "1" becomes "foo=1". An empty
           // name or value throws.
@@ -1043,7 +1044,7 @@ namespace GoogleCalendarProvider {
             for (; ag.MoveNext();) {
               SqlColumn q = ag.Current;
               bool s = false;
-              for (int y = 0; y < h.g(); y++) {
+              for (int y = 0; y < h.Count(); y++) {
                 af = !ConnectionStringUtil.WJ(h.GetColumnAt(y).GetColumnName(), q.GetColumnName());
                 if (!af) {
                   s = true;
@@ -1251,7 +1252,7 @@ namespace GoogleCalendarProvider {
       ColumnInfo m;
       try {
         // A null collection, or one for which p() holds, gives null rather than an error.
-        bool q = h == null || h.p();
+        bool q = h == null || h.IsEmpty();
         if (!q) {
           k = h.ContainsName(b);
         }
@@ -1911,7 +1912,7 @@ namespace GoogleCalendarProvider {
 
       @as = ap1;
       if (!@as) {
-        ao1 = ConnectionStringUtil.my(af.BuildTable(new SqlTable(null, k, l)));
+        ao1 = ConnectionStringUtil.my(af.BuildTable(new SqlTable((string)null, k, l)));
         @as = !(ac.ContainsKey(ao1));
         if (!@as) {
           ap1 = true;

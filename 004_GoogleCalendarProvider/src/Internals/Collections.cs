@@ -12,6 +12,8 @@ namespace GoogleCalendarProvider {
 		public SimpleList() { }
 		public SimpleList(int capacity) : base(capacity) { }
 		public SimpleList(IEnumerable<T> items) : base(items) { }
+		/// <summary>The engine's list of values as the part's list (a copy).</summary>
+		public static implicit operator SimpleList<T>(ODataProvider.ValueList<T> list) { return list == null ? null : new SimpleList<T>(list); }
 		public int size() { return Count; }
 		public T get(int index) { return this[index]; }
 		public void set(int index, T value) { this[index] = value; }
@@ -19,10 +21,25 @@ namespace GoogleCalendarProvider {
 		public T yO(int index) { return this[index]; }
 		public T[] a() { return ToArray(); }
 		public void v(IEnumerable<T> items) { AddRange(items); }
+		/// <summary>Walks the items.</summary>
+		public ItemEnumerator<T> L() { return new ItemEnumerator<T>(GetEnumerator()); }
+		public void o(Comparison<T> comparison) { Sort(comparison); }
+		public void e(int index, T value) { this[index] = value; }
 		public int Size() { return Count; }
 		public T Get(int index) { return this[index]; }
 		public void Set(int index, T value) { this[index] = value; }
 		public T[] p(Type elementType) { return ToArray(); }
+	}
+
+	/// <summary>Walks a list's items; disposing it ends the walk.</summary>
+	internal sealed class ItemEnumerator<T> : IEnumerator<T> {
+		private List<T>.Enumerator inner;
+		public ItemEnumerator(List<T>.Enumerator inner) { this.inner = inner; }
+		public T Current { get { return inner.Current; } }
+		object IEnumerator.Current { get { return inner.Current; } }
+		public bool MoveNext() { return inner.MoveNext(); }
+		public void Reset() { throw new NotSupportedException(); }
+		public void Dispose() { inner.Dispose(); }
 	}
 
 	/// <summary>
@@ -31,6 +48,8 @@ namespace GoogleCalendarProvider {
 	internal class RecordList<T> : List<T> {
 		public RecordList() { }
 		public int c() { return Count; }
+		/// <summary>Takes the item at the index off the list.</summary>
+		public T o(int index) { T item = this[index]; RemoveAt(index); return item; }
 	}
 
 	/// <summary>
@@ -41,6 +60,13 @@ namespace GoogleCalendarProvider {
 		public int size() { return Count; }
 		public object get(int index) { return this[index]; }
 		public void set(int index, object value) { this[index] = value; }
+		public int v() { return Count; }
+		public void I(int index, object value) { this[index] = value; }
+		/// <summary>Puts a value at an index at or past the end, filling the gap with nulls.</summary>
+		public void Q(int index, object value) {
+			while (Count < index) Add(null);
+			Insert(index, value);
+		}
 		public void setSize(int n) {
 			if (n < Count) RemoveRange(n, Count - n);
 			while (Count < n) Add(null);
@@ -87,6 +113,9 @@ namespace GoogleCalendarProvider {
 		public int size() { return Count; }
 		public void H(object key, object value) { this[key] = value; }
 		public object M(object key) { return this[key]; }
+		public int U() { return Count; }
+		/// <summary>Walks the keys.</summary>
+		public NodeEnumerator H() { return new NodeEnumerator(new ArrayList(Keys).GetEnumerator()); }
 	}
 
 	/// <summary>
@@ -96,6 +125,8 @@ namespace GoogleCalendarProvider {
 		private readonly StringBuilder sb;
 		public TextBuffer() { sb = new StringBuilder(); }
 		public TextBuffer(string s) { sb = new StringBuilder(s); }
+		public TextBuffer(int capacity) { sb = new StringBuilder(capacity); }
+		public void D(int n) { sb.Length = n; }
 		public TextBuffer append(object o) { sb.Append(o); return this; }
 		public TextBuffer Eh(object o) { sb.Append(o); return this; }
 		public int J() { return sb.Length; }

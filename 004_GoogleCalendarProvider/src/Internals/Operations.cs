@@ -97,6 +97,7 @@ namespace GoogleCalendarProvider {
 		public RecordList<HttpHeaderSet> getRows() { return rows; }
 
 		public object GetObject(string name) { return objects[name]; }
+		public object bA(string name) { return GetObject(name); }
 		public void SetObject(string name, object value) { objects[name] = value; }
 
 		/// <summary>

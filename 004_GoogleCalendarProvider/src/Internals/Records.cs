@@ -70,6 +70,14 @@ namespace GoogleCalendarProvider {
 			many.Add(value);
 		}
 
+		/// <summary>Sets the name's value at an index, adding empty values up to it.</summary>
+		public void setValue(string name, string value, int i) {
+			if (i == 0 && getValueCount(name) <= 1) { setValue(name, value); return; }
+			while (getValueCount(name) <= i) addValue(name, null);
+			int index = IndexOf(name);
+			((SimpleList<string>)values[index])[i] = value;
+		}
+
 		public void remove(string name) {
 			int index = IndexOf(name);
 			if (index >= 0) values[index] = null;
@@ -127,6 +135,7 @@ namespace GoogleCalendarProvider {
 		public string bb(string name) { return getValue(name); }
 		public void st(string name, string value) { setValue(name, value); }
 		public int bE(string name) { return getValueCount(name); }
+		public void lq(string name, string value, int i) { setValue(name, value, i); }
 		public string sy(string name, int i) { return getValue(name, i); }
 		public void bO(string value) { setSelector(value); }
 		public CallbackList bl() { return getValues(); }
@@ -134,6 +143,7 @@ namespace GoogleCalendarProvider {
 		public void bG(CallbackList list) { setValues(list); }
 		public void bW(ObjectDictionary map) { setColumnMap(map); }
 		public string Get(string name) { return getValue(name); }
+		public string[] dz() { return getNames(); }
 		public void Set(string name, string value) { setValue(name, value); }
 	}
 }
