@@ -163,6 +163,15 @@ namespace ceo190K {
 		public void ci(IW operation, IrX operationInput, HV operationSink) {
 			operation.R(Child(operationInput, operationSink));
 		}
+		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
+		public void Ud(IW operation, IrX operationInput) {
+			foreach (IrX item in Ug(operation, operationInput)) {
+				foreach (string name in item.nO()) {
+					Ul(name, item.nX(name));
+				}
+				qP();
+			}
+		}
 		public IrX[] Ug(IW operation, IrX operationInput) {
 			IKd child = Child(operationInput, null);
 			operation.R(child);

@@ -106,6 +106,24 @@ namespace ceo190K {
 			return AL.fM(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
 		}
 
+		/// <summary>
+		/// Adds the values of an IN list on the given column to values (at most max of them; -1
+		/// for all).
+		/// </summary>
+		public static void H(SqlCriteria criteria, INb<string> values, string column, int max) {
+			SqlColumn left = criteria.GetLeft() as SqlColumn;
+			SqlExpressionList list = criteria.GetRight() as SqlExpressionList;
+			if (left == null || list == null || !VVr.VH(left.GetColumnName(), column)) {
+				return;
+			}
+			foreach (SqlExpression item in list.GetExprList()) {
+				if (max >= 0 && values.Count >= max) {
+					return;
+				}
+				values.Add(Text(item.Evaluate(), ""));
+			}
+		}
+
 		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
 		public static ColumnInfo A(string name, CP cache) {
 			ColumnInfo column = cache.r(name);

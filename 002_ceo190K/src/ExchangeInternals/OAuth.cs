@@ -1,0 +1,140 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+using System.Web.Script.Serialization;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>The OAuth errors: E builds a coded error, D formats a message.</summary>
+	internal static class gEt {
+		internal static bA E(string code, string message, params object[] args) {
+			return new bA(code, D(message, args));
+		}
+		internal static string D(string message, params object[] args) {
+			return args == null || args.Length == 0 ? message : string.Format(System.Globalization.CultureInfo.InvariantCulture, message, args);
+		}
+	}
+
+	/// <summary>The OAuth client credentials of a connection.</summary>
+	internal static class ggK {
+		/// <summary>
+		/// Puts client_id and client_secret into the outputs: the connection's OAuthClientId and
+		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.
+		/// </summary>
+		internal static void z(IDataConnection connection, IrX outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
+			outputs.yc("client_id", AL.tN(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
+			outputs.yc("client_secret", AL.tN(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
+			if (AL.fM(outputs.nX("callbackurl")) && !AL.fM(defaultCallbackUrl)) {
+				outputs.yc("callbackurl", defaultCallbackUrl);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Builds the OAuth authorization URL from its inputs (OAuthAuthorizationUrl, client_id,
+	/// callbackurl, oauthparam:* such as scope or resource, State) and publishes it as URL.
+	/// </summary>
+	internal class VzV : IW {
+		public void R(IKd context) {
+			IrX input = context.qa();
+			string url = input.nX("OAuthAuthorizationUrl");
+			if (AL.fM(url)) {
+				throw gEt.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
+			}
+			StringBuilder query = new StringBuilder();
+			Append(query, "client_id", input.nX("client_id"));
+			Append(query, "redirect_uri", input.nX("callbackurl"));
+			Append(query, "response_type", "code");
+			foreach (string name in input.nJ("oauthparam:*")) {
+				Append(query, name.Substring("oauthparam:".Length), input.nX(name));
+			}
+			Append(query, "state", input.nX("State"));
+			context.Ul("URL", url + (url.IndexOf('?') < 0 ? "?" : "&") + query);
+			context.qP();
+		}
+
+		internal static void Append(StringBuilder query, string name, string value) {
+			if (AL.fM(value)) {
+				return;
+			}
+			if (query.Length > 0) {
+				query.Append('&');
+			}
+			query.Append(Uri.EscapeDataString(name)).Append('=').Append(Uri.EscapeDataString(value));
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Builds the OAuth authorization URL.'><output name='URL' desc='The URL to send the user to.' /></mirorel:info>";
+		}
+	}
+
+	/// <summary>
+	/// Gets an OAuth access token: posts the grant (CODE with the verifier, REFRESH, CLIENT or
+	/// PASSWORD) to OAuthAccessTokenUrl and publishes OAuthAccessToken, OAuthRefreshToken and
+	/// ExpiresIn from the JSON answer.
+	/// </summary>
+	internal class Vzb : IW {
+		public void R(IKd context) {
+			IrX input = context.qa();
+			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
+			StringBuilder body = new StringBuilder();
+			switch (grant) {
+				case "REFRESH":
+					VzV.Append(body, "grant_type", "refresh_token");
+					VzV.Append(body, "refresh_token", AL.tN(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
+					break;
+				case "CLIENT":
+					VzV.Append(body, "grant_type", "client_credentials");
+					break;
+				case "PASSWORD":
+					VzV.Append(body, "grant_type", "password");
+					VzV.Append(body, "username", input.nX("user"));
+					VzV.Append(body, "password", input.nX("password"));
+					break;
+				default:
+					VzV.Append(body, "grant_type", "authorization_code");
+					VzV.Append(body, "code", input.nX("verifier"));
+					VzV.Append(body, "redirect_uri", input.nX("callbackurl"));
+					break;
+			}
+			VzV.Append(body, "client_id", input.nX("client_id"));
+			VzV.Append(body, "client_secret", input.nX("client_secret"));
+			foreach (string name in input.nJ("oauthparam:*")) {
+				VzV.Append(body, name.Substring("oauthparam:".Length), input.nX(name));
+			}
+
+			Ij settings = new Ij(input);
+			settings.lM(input.nX("OAuthAccessTokenUrl"));
+			settings.xi("application/x-www-form-urlencoded");
+			settings.u("application/json");
+			IN request = new IN(settings);
+			request.r(body.ToString());
+			string response;
+			try {
+				response = new Ir().m(request);
+			}
+			finally {
+				request.r();
+			}
+			Dictionary<string, object> token = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(response);
+			object value;
+			if (token == null || !token.TryGetValue("access_token", out value)) {
+				object error;
+				string message = token != null && token.TryGetValue("error_description", out error) ? Convert.ToString(error) : response;
+				throw gEt.E("GetOAuthAccessToken", message);
+			}
+			context.Ul("OAuthAccessToken", Convert.ToString(value));
+			if (token.TryGetValue("refresh_token", out value)) {
+				context.Ul("OAuthRefreshToken", Convert.ToString(value));
+			}
+			if (token.TryGetValue("expires_in", out value)) {
+				context.Ul("ExpiresIn", Convert.ToString(value));
+			}
+			context.qP();
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Gets an OAuth access token.'><output name='OAuthAccessToken' desc='The access token.' /></mirorel:info>";
+		}
+	}
+}
