@@ -28,8 +28,8 @@ namespace RSS.Tests
             Assert.Single(views);
             string table = (string)views[0]["TABLE_NAME"];
             RSSCommand command = connection.CreateCommand();
-            command.CommandText = table;
-            command.CommandType = CommandType.TableDirect;
+            command.CommandText = "SELECT * FROM [" + table + "]";
+            command.CommandType = CommandType.Text;
             DataTable data = new DataTable();
             RSSDataAdapter adapter = new RSSDataAdapter();
             adapter.SelectCommand = command;
@@ -130,6 +130,23 @@ namespace RSS.Tests
             {
                 Assert.Throws<RSSException>(() => connection.GetSchema("TABLES"));
                 Assert.Empty(server.Paths);
+            }
+        }
+
+        [Fact]
+        public void SelectTakesTheNamedColumnsAndTheLimitAndRefusesAFilter()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss")))
+            {
+                DataTable data = new DataTable();
+                new RSSDataAdapter("SELECT [EnclosureUrl], title FROM [Local_News_Today] LIMIT 1", connection).Fill(data);
+
+                Assert.Equal(new[] { "EnclosureUrl", "title" }, data.Columns.Cast<DataColumn>().Select(c => c.ColumnName).ToArray());
+                Assert.Single(data.Rows);
+                Assert.Equal("http://127.0.0.1/img/1.jpg", data.Rows[0]["EnclosureUrl"]);
+                Assert.Throws<RSSException>(() => new RSSCommand("SELECT * FROM [Other]", connection).ExecuteReader());
+                Assert.Throws<NotSupportedException>(() => new RSSCommand("SELECT * FROM [Local_News_Today] WHERE title = 'x'", connection).ExecuteReader());
             }
         }
     }
