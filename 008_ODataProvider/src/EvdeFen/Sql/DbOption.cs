@@ -17,5 +17,27 @@ namespace EvdeFen.Sql
             object value;
             return _values.TryGetValue(option, out value) ? value : null;
         }
+
+        /// <summary>ResultsIncludeSchema as text, or null.</summary>
+        public string GetResultsIncludeSchema()
+        {
+            object value = Get(DbOptions.ResultsIncludeSchema);
+            return value == null ? null : value.ToString();
+        }
+
+        public bool GetHasDynamicProperty()
+        {
+            return IsTrue(Get(DbOptions.HasDynamicProperty));
+        }
+
+        public bool GetSourceResolvesAliases()
+        {
+            return IsTrue(Get(DbOptions.SourceResolvesAliases));
+        }
+
+        private static bool IsTrue(object value)
+        {
+            return value is bool ? (bool)value : value != null && string.Equals(value.ToString(), "true", System.StringComparison.OrdinalIgnoreCase);
+        }
     }
 }

@@ -144,6 +144,18 @@ namespace EvdeFen.Sql
         /// numbers stable.
         /// </summary>
         HttpInBufferSize,
-        SQLKeywords
+        SQLKeywords,
+        DateTimeFormats,
+        DatetimeStringFormats,
+        DateTimeNormalizations,
+        RequiredProperties,
+        SensitiveProperties,
+        SupportDDL,
+        SupportEnhancedSQL,
+        MetadataCollections,
+        HiddenColumns,
+        InitiateReplicateKeyFieldName,
+        IteratorOptimizations,
+        ResultSetPolicyDesired
     }
 }

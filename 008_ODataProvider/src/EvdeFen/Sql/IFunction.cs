@@ -1,9 +1,19 @@
 namespace EvdeFen.Sql
 {
-    /// <summary>A function the engine can call by name when it evaluates a formula.</summary>
+    /// <summary>
+    /// A function the engine calls by name when it evaluates a formula: how many arguments it
+    /// takes, what it returns, whether it aggregates, whether the source runs it, and the call.
+    /// </summary>
     public interface IFunction
     {
         string GetName();
-        object Evaluate(object[] args);
+        int GetReturnDataType();
+        int GetMinArgs();
+        int GetMaxArgs();
+        bool IsAggregateFunction();
+        bool IsServerSideFunction();
+        bool IsEvaluatedOnServer();
+        IFunctionArg Prepare(IFunctionArg[] args);
+        object Evaluate(object[] values);
     }
 }

@@ -10,7 +10,12 @@ namespace EvdeFen.Sql
     /// </summary>
     public class QueryParameter
     {
-        private readonly string _name;
+        public const int INPUT = 1;
+        public const int OUTPUT = 2;
+        public const int INPUT_OUTPUT = 3;
+        public const int RETURN_VALUE = 6;
+
+        private string _name;
         private int _dataType;
         private readonly int _direction;
         private object _value;
@@ -35,6 +40,11 @@ namespace EvdeFen.Sql
         public string GetName()
         {
             return _name;
+        }
+
+        public void SetName(string name)
+        {
+            _name = name;
         }
 
         public int GetDataType()

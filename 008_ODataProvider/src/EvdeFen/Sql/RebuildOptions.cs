@@ -53,6 +53,12 @@ namespace EvdeFen.Sql
             return string.Format(_identifierPattern, name);
         }
 
+        /// <summary>The identifier pattern, e.g. "[{0}]" or "`{0}`".</summary>
+        public void SetIdentifierQuotePattern(string pattern)
+        {
+            _identifierPattern = pattern;
+        }
+
         public string GetParaNamePattern()
         {
             return _paraNamePattern;

@@ -15,6 +15,11 @@ namespace EvdeFen.Sql
         private readonly IDialect _dialect;
         internal readonly SqlRebuilder _builder;
         private SqlStatement _statement;
+        private SqlTable _table;
+        private SqlCollection<SqlColumn> _columns;
+        private SqlConditionNode _criteria;
+        private SqlExpression _limit;
+        private SqlExpression _offset;
 
         protected SqlBuilder(IDialect dialect)
         {
@@ -73,9 +78,58 @@ namespace EvdeFen.Sql
             _statement = statement;
         }
 
+        /// <summary>The table Build() writes in place of the statement's own.</summary>
+        public void SetTable(SqlTable table)
+        {
+            _table = table;
+        }
+
+        /// <summary>The columns Build() writes in place of the statement's own.</summary>
+        public void SetColumns(SqlCollection<SqlColumn> columns)
+        {
+            _columns = columns;
+        }
+
+        /// <summary>The WHERE criteria Build() writes in place of the statement's own.</summary>
+        public void SetCriteria(SqlConditionNode criteria)
+        {
+            _criteria = criteria;
+        }
+
+        /// <summary>The row limit (and offset) Build() writes for a query.</summary>
+        public void SetLimitOrTop(SqlExpression limit, SqlExpression offset)
+        {
+            _limit = limit;
+            _offset = offset;
+        }
+
+        /// <summary>
+        /// Writes the statement given to SetStatement with the table, columns, criteria and limit
+        /// set on this builder in place of its own; the statement itself is left as it is.
+        /// </summary>
         public string Build()
         {
-            return Build(_statement);
+            if (_statement == null || (_table == null && _columns == null && _criteria == null && _limit == null && _offset == null))
+                return Build(_statement);
+            SqlStatement statement = (SqlStatement)_statement.Clone();
+            if (_table != null)
+                statement.SetTable(_table);
+            if (_columns != null)
+                statement.SetColumns(_columns);
+            if (_criteria != null)
+                statement.SetCriteria(_criteria);
+            SqlQueryStatement query = statement as SqlQueryStatement;
+            if (query != null && _limit != null)
+                query.SetLimitExpr(_limit);
+            if (query != null && _offset != null)
+                query.SetOffsetExpr(_offset);
+            return Build(statement);
+        }
+
+        /// <summary>A column list as a select list writes it: name [AS alias], ...</summary>
+        public string BuildColumns(SqlCollection<SqlColumn> columns)
+        {
+            return _builder.BuildColumns(columns);
         }
 
         public string Build(SqlStatement statement)

@@ -59,6 +59,18 @@ namespace EvdeFen.Sql
             return table == null ? null : table.GetAlias();
         }
 
+        /// <summary>The expression the column stands for: a constant, an operation or a sub-query.</summary>
+        public SqlExpression GetExpr()
+        {
+            return valueExpr;
+        }
+
+        /// <summary>The value the column is given, NULL when it has none.</summary>
+        public SqlValue EvaluateValue()
+        {
+            return valueExpr == null ? SqlValue.NULL : valueExpr.Evaluate();
+        }
+
         public SqlExpression GetValueExpr()
         {
             return valueExpr;

@@ -10,6 +10,13 @@ namespace EvdeFen.Sql
         public bool IsKey;
         public bool IsNullable = true;
         public bool IsAutoIncrement;
+
+        /// <summary>The same flag under the name table writers read.</summary>
+        public bool AutoIncrement
+        {
+            get { return IsAutoIncrement; }
+            set { IsAutoIncrement = value; }
+        }
         public string DefaultValue;
 
         public object Clone()

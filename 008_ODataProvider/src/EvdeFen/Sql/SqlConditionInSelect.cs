@@ -19,6 +19,12 @@ namespace EvdeFen.Sql
             return _left;
         }
 
+        /// <summary>The sub-query as the right side of the comparison.</summary>
+        public SqlExpression GetRight()
+        {
+            return new SqlSubQueryExpression(_subQuery);
+        }
+
         public SqlQueryStatement GetSubQuery()
         {
             return _subQuery;

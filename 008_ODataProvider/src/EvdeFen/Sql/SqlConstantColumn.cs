@@ -11,11 +11,6 @@ namespace EvdeFen.Sql
         {
         }
 
-        public SqlExpression GetExpr()
-        {
-            return valueExpr;
-        }
-
         public override bool IsEvaluatable()
         {
             return valueExpr.IsEvaluatable();

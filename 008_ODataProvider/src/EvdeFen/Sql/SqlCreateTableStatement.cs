@@ -19,6 +19,16 @@ namespace EvdeFen.Sql
             return _columnDefinitions;
         }
 
+        public void SetColumnDefinition(SqlCollection<SqlColumnDefinition> columnDefinitions)
+        {
+            _columnDefinitions = columnDefinitions;
+        }
+
+        public bool GetCreateIfNotExists()
+        {
+            return _hasIfNotExists;
+        }
+
         public bool HasIfNotExists()
         {
             return _hasIfNotExists;

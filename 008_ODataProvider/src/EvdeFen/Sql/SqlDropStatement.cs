@@ -18,6 +18,11 @@ namespace EvdeFen.Sql
             return _hasIfExists;
         }
 
+        public bool GetDropIfExist()
+        {
+            return _hasIfExists;
+        }
+
         public void SetIfExists(bool hasIfExists)
         {
             _hasIfExists = hasIfExists;

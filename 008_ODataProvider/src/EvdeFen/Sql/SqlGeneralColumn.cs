@@ -26,5 +26,11 @@ namespace EvdeFen.Sql
         public SqlGeneralColumn(SqlTable table, string columnName, string alias, SqlExpression valueExpr) : base(table, columnName, alias, valueExpr)
         {
         }
+
+        /// <summary>The name of the parameter the column's value is, or null.</summary>
+        public string GetValueParameterName()
+        {
+            return IsValueParameter() ? ((SqlValueExpression)valueExpr).GetParameterName() : null;
+        }
     }
 }

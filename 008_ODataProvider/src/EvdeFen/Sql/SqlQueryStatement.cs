@@ -108,6 +108,13 @@ namespace EvdeFen.Sql
             this.fromLast = fromLast;
         }
 
+        /// <summary>True when the select list is * alone.</summary>
+        public bool IsAsteriskQuery()
+        {
+            SqlCollection<SqlColumn> list = GetColumns();
+            return list == null || list.Size() == 0 || (list.Size() == 1 && list.Get(0) is SqlWildcardColumn && list.Get(0).GetTable() == null);
+        }
+
         /// <summary>Every table of the FROM clause, joined ones included, in order.</summary>
         public SqlCollection<SqlTable> GetTables()
         {
@@ -126,7 +133,7 @@ namespace EvdeFen.Sql
             return joins;
         }
 
-        public bool IsJoinQuery()
+        public override bool IsJoinQuery()
         {
             return table != null && (table.HasJoin() || table.IsNestedJoinTable());
         }

@@ -47,6 +47,13 @@ namespace EvdeFen.Sql
             return sb.ToString();
         }
 
+        public string BuildColumns(SqlCollection<SqlColumn> columns)
+        {
+            StringBuilder sb = new StringBuilder();
+            WriteColumns(sb, columns, true);
+            return sb.ToString();
+        }
+
         public string BuildTable(SqlTable table)
         {
             StringBuilder sb = new StringBuilder();

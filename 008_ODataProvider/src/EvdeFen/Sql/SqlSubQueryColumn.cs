@@ -6,10 +6,5 @@ namespace EvdeFen.Sql
         public SqlSubQueryColumn(string alias, SqlSubQueryExpression expr) : base(null, alias, alias, expr)
         {
         }
-
-        public SqlExpression GetExpr()
-        {
-            return valueExpr;
-        }
     }
 }

@@ -33,8 +33,9 @@ namespace EvdeFen.Sql
         {
         }
 
-        /// <summary>A nested query under a name and alias.</summary>
-        public SqlTable(SqlQueryStatement query, string name, string alias) : this(null, null, name, alias, null, null, query, null, null)
+        /// <summary>A nested query (a SqlQueryStatement) under a name and alias. The query is typed object so that
+        /// SqlTable(null, schema, name) stays the catalog, schema, name constructor.</summary>
+        public SqlTable(object query, string name, string alias) : this(null, null, name, alias, null, null, (SqlQueryStatement)query, null, null)
         {
         }
 
@@ -99,6 +100,18 @@ namespace EvdeFen.Sql
             else if (full.Length > 0)
                 full += ".";
             return full + SqlBuilder.QuoteName(_name);
+        }
+
+        /// <summary>catalog.schema.name with each part in the given quote, e.g. `db`.`proc`.</summary>
+        public string GetFullName(char quote)
+        {
+            string q = quote.ToString();
+            string full = "";
+            if (!string.IsNullOrEmpty(_catalog))
+                full = q + _catalog.Replace(q, q + q) + q + ".";
+            if (!string.IsNullOrEmpty(_schema))
+                full += q + _schema.Replace(q, q + q) + q + ".";
+            return full + q + (_name ?? "").Replace(q, q + q) + q;
         }
 
         public SqlJoin GetJoin()

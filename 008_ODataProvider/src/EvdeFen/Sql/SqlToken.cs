@@ -31,6 +31,11 @@ namespace EvdeFen.Sql
             get { return Value; }
         }
 
+        public bool IsParameter()
+        {
+            return Kind == TokenKind.Parameter;
+        }
+
         public bool IsEmpty()
         {
             return Value == null;

@@ -11,6 +11,19 @@ namespace EvdeFen.Sql
     {
         public static readonly SqlValue NULL = new SqlValue(SqlValueType.NULL, null);
 
+        /// <summary>The format dates are written in when a value gives none.</summary>
+        public const string DEFAULTDATETIMEFORMAT = "yyyy-MM-dd'T'HH:mm:ss.fff";
+
+        public static SqlValue GetNullValueInstance()
+        {
+            return NULL;
+        }
+
+        public static SqlValue GetEmptyStringInstance()
+        {
+            return new SqlValue(SqlValueType.STRING, "");
+        }
+
         private readonly SqlValueType _valueType;
         private readonly string _text;
         private readonly object _originalValue;

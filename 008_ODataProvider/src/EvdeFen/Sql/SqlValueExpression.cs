@@ -48,6 +48,12 @@ namespace EvdeFen.Sql
             return _parameterName;
         }
 
+        /// <summary>The parameter as the rebuild options write it: its name, or ? for positional markers.</summary>
+        public string GetValueAsNamedParameter(RebuildOptions options)
+        {
+            return options != null && options.GetParaNamePattern() == "?" ? "?" : _parameterName;
+        }
+
         public SqlValue GetValue()
         {
             return _value ?? SqlValue.NULL;
