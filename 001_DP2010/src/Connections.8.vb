@@ -283,7 +283,7 @@ Partial Public Class Connections
                         ' The stored name goes through AbsoluteOrRelativeFilename together with
                         ' the active presentation's full name. The existence test uses that
                         ' result, not the raw stored value.
-                        If File.Exists(AbsoluteOrRelativeFilename(.DataConnection.MicrosoftAccess.File, Globals.DataPoint.Application.ActivePresentation.FullName)) = True Then
+                        If File.Exists(ReplaceSystemFolders(.DataConnection.MicrosoftAccess.File, Globals.DataPoint.Application.ActivePresentation.FullName)) = True Then
                             If f.ShowDialog() = Windows.Forms.DialogResult.OK Then
                                 ' The tag is replaced before ShowPreviewData so the preview reads
                                 ' the edited connection rather than the old one.
@@ -330,7 +330,7 @@ Partial Public Class Connections
 
                 ' The editor opens only when the resolved workbook path exists; otherwise the user
                 ' is at most warned.
-                If File.Exists(AbsoluteOrRelativeFilename(.DataConnection.Excel.Filename, Globals.DataPoint.Application.ActivePresentation.FullName)) = True Then
+                If File.Exists(ReplaceSystemFolders(.DataConnection.Excel.Filename, Globals.DataPoint.Application.ActivePresentation.FullName)) = True Then
                     If f.ShowDialog() = Windows.Forms.DialogResult.OK Then
                         TreeViewConnections.SelectedNode.Tag = f.DataConnection
                         ShowPreviewData(TreeViewConnections.SelectedNode)

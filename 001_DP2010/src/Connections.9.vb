@@ -29,7 +29,7 @@ Partial Public Class Connections
                         End If
                     End Try
                 Else
-                    If File.Exists(AbsoluteOrRelativeFilename(.DataConnection.XMLFile.Filename,
+                    If File.Exists(ReplaceSystemFolders(.DataConnection.XMLFile.Filename,
                                                               Globals.DataPoint.Application.ActivePresentation.FullName)) Then
                         CanContinue = True
                     Else
@@ -122,7 +122,7 @@ Partial Public Class Connections
                         End If
                     End Try
                 Else
-                    If File.Exists(AbsoluteOrRelativeFilename(.DataConnection.oData.URI,
+                    If File.Exists(ReplaceSystemFolders(.DataConnection.oData.URI,
                                                               Globals.DataPoint.Application.ActivePresentation.FullName)) Then
                         CanContinue = True
                     Else

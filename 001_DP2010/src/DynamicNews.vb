@@ -42,7 +42,7 @@ Public Class DynamicNews
             ' call, which is 0 if the setter never ran. RefreshContinuously is always True.
             Return New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", DataServer.enumConnectionLevel.Query, Nothing) With { _
                        .Type = DataServer.enumConnectionTypes.DynamicNews, _
-                               .DynamicNews = New DataServer.DataConnection.RSSProps With { _
+                               .DynamicNews = New DataProvider.DynamicNews With { _
                        .RSSFeed = Me.RSSFeed, _
                        .UseArticlesWithPicturesOnly = Me.UseArticlesWithPicturesOnly, _
                        .RemoveUnexistingImages = Me.RemoveUnexistingImages, _

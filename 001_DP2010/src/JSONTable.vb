@@ -233,7 +233,7 @@ Public Class JSONTable
 
                     End Try
 
-                    Dim sFile As String = AbsoluteOrRelativeFilename(Value, Globals.DataPoint.Application.ActivePresentation.FullName)
+                    Dim sFile As String = ReplaceSystemFolders(Value, Globals.DataPoint.Application.ActivePresentation.FullName)
                     sFile = URLUseVariables(Globals.DataPoint.Application.ActivePresentation.FullName, sFile, Nothing, CType(-1, enumConnectionTypes))
                     LogMessageToFile("File 2 " & _AuthenticationType)
                     Select Case _AuthenticationType

@@ -22,7 +22,7 @@ Public Class MicrosoftExchange
             ' Builds a new object from the current control values on every read.
             Return New DP2010.DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Connection, -1) With {
                 .Type = enumConnectionTypes.MicrosoftExchange,
-                .MicrosoftExchange = New DP2010.DataServer.DataConnectionProperties.MicrosoftExchange With {
+                .MicrosoftExchange = New DP2010.DataProvider.MicrosoftExchange With {
                     .Server = Me.Server,
                     .Username = Me.Username,
                     .Password = Me.Password,

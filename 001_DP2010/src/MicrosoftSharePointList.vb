@@ -48,7 +48,7 @@ Public Class MicrosoftSharePointList
             ' List is Nothing when no item is selected.
             Return New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "") With {
                         .Type = enumConnectionTypes.MicrosoftSharePoint,
-                        .MicrosoftSharePoint = New DataServer.ConnectionMicrosoftSharePoint With {
+                        .MicrosoftSharePoint = New DataProvider.MicrosoftSharePoint With {
                             .Server = Server,
                             .Username = Username,
                             .Password = Password,

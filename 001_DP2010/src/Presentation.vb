@@ -21,7 +21,7 @@ Public Class Presentation
     ''' The constructor only stores the references; no tags are read or written until a member is
     ''' used.
     ''' </summary>
-    Public Sub New(Presentation As PowerPoint.Presentation, DataServer As DataServer.Server)
+    Public Sub New(Presentation As PowerPoint.Presentation, Optional DataServer As DataServer.Server = Nothing)
         Try
             _DataServer = DataServer
             _Presentation = Presentation

@@ -350,7 +350,7 @@ Public Class ShapeImage
                     Try
                         ' A relative path is resolved against the active presentation's file. If
                         ' this fails, Value keeps the translated text.
-                        Value = AbsoluteOrRelativeFilename(Value, Globals.DataPoint.Application.ActivePresentation.FullName)
+                        Value = ReplaceSystemFolders(Value, Globals.DataPoint.Application.ActivePresentation.FullName)
                     Catch ex As Exception
 
                     End Try
@@ -559,7 +559,7 @@ Public Class ShapeImage
             If Me.TextBoxNotificationSound.Text.Length > 0 Then
                 ' A relative sound path is resolved against the active presentation. Any failure
                 ' to resolve or play is silently ignored.
-                AbsoluteOrRelativeFilename = modFunctions.AbsoluteOrRelativeFilename(Me.TextBoxNotificationSound.Text, Globals.DataPoint.Application.ActivePresentation.FullName)
+                AbsoluteOrRelativeFilename = ReplaceSystemFolders(Me.TextBoxNotificationSound.Text, Globals.DataPoint.Application.ActivePresentation.FullName)
                 My.Computer.Audio.Play(AbsoluteOrRelativeFilename)
             End If
 

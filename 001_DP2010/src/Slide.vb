@@ -14,7 +14,7 @@ Public Class Slide
     ''' Retries the whole body while PowerPoint rejects the call as busy, with no delay and no
     ''' limit. The busy case is recognised only by message text; any other exception is rethrown.
     ''' </summary>
-    Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal SlideIndex As Double, ByVal Tag As String)
+    Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal SlideIndex As Double, Optional ByVal Tag As String = "")
         Dim Completed As Boolean = True
         While (Completed)
             Try

@@ -200,7 +200,7 @@ Public Class XMLTable
                     Catch ex As Exception
                         ' Use IE settings
                     End Try
-                    Dim myurl As String = AbsoluteOrRelativeFilename(value, Globals.DataPoint.Application.ActivePresentation.FullName)
+                    Dim myurl As String = ReplaceSystemFolders(value, Globals.DataPoint.Application.ActivePresentation.FullName)
                     ' The whole response is held in memory before parsing.
                     Dim Str As New MemoryStream(http.DownloadData(myurl))
 

@@ -122,9 +122,15 @@ Public Class DynamicNews
     Dim _Randomize As Boolean
     Dim _Variables As Collections.Specialized.NameValueCollection
 
+    ''' <summary>
+    ''' An empty set of settings, for a dialog to fill in and hand to DataConnection.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, _
-                   ByVal UseDataCaching As Boolean, ByVal PresentationProperties As Collections.Specialized.NameValueCollection, _
-                   ByVal Tag As String)
+                   Optional ByVal UseDataCaching As Boolean = False, Optional ByVal PresentationProperties As Collections.Specialized.NameValueCollection = Nothing, _
+                   Optional ByVal Tag As String = "")
         MyBase.New()
         _PresentationFilename = Presentation.FullName
         _UseDataCaching = UseDataCaching

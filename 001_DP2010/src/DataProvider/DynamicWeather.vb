@@ -101,6 +101,12 @@ Namespace DataProvider
 
 
         ''' <summary>
+        ''' An empty set of settings, for a dialog to fill in and hand to DataConnection.
+        ''' </summary>
+        Public Sub New()
+        End Sub
+
+        ''' <summary>
         ''' FullName is read from Presentation at once, so it must not be Nothing. A non-empty Tag
         ''' is parsed through TagString. PresentationProperties is kept as the same object and
         ''' passed to FilterDataTable when filtering.

@@ -752,7 +752,7 @@ Public Class Excel
 
     Public Sub OpenData()
         LogMessageToFile("OpenData " & ConnectionString)
-        Dim File As String = AbsoluteOrRelativeFilename(_Filename, _PresentationFilename)
+        Dim File As String = ReplaceSystemFolders(_Filename, _PresentationFilename)
 
         Dim retries As Integer = 1
         ' With ccRetries at 1 the loop runs once, and the first failure sets _ErrorState and

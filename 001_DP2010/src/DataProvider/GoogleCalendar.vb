@@ -84,7 +84,7 @@ Public Class GoogleCalendar
 
 #End Region
 
-    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
+    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal UseDataCaching As Boolean, Optional ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection = Nothing, Optional ByVal Tag As String = "")
         'Since TagString is used for settings, pass the complete thing to ensure properties are initialized.
         _PresentationFilename = Presentation.FullName
         _UseDataCaching = UseDataCaching

@@ -63,6 +63,12 @@ Public Class MicrosoftExchange
 
     Private _Variables As System.Collections.Specialized.NameValueCollection
 
+    ''' <summary>
+    ''' An empty set of settings, for a dialog to fill in and hand to DataConnection.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
         ' The file name is captured here and changes only through PresentationFilename.
         If Presentation IsNot Nothing Then _PresentationFilename = Presentation.FullName

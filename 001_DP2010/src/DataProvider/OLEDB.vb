@@ -707,7 +707,7 @@ Public Class OLEDB
         ' The cache is consulted only when nothing is loaded yet and both caching and continuous
         ' refresh are on.
         If ((_Data Is Nothing) And _UseDataCaching And _ContinuousRefresh) Then
-            Dim _Cache As New DP2010.DataProvider.Cache
+            Dim _Cache As New DP2010.Cache
             Dim dTable As DataTable = _Cache.ReadCache(GUID, _PresentationFilename, _QueryID, _ContinuousRefresh, _RefreshRate)
             If Not dTable Is Nothing Then
                 _Data = dTable
@@ -788,7 +788,7 @@ Public Class OLEDB
                     _NewData = True
                     _Data = newDataTable
                     If _UseDataCaching Then
-                        Dim _Cache As New DP2010.DataProvider.Cache
+                        Dim _Cache As New DP2010.Cache
                         _Cache.WriteCache(GUID, _PresentationFilename, _QueryID, _ContinuousRefresh, _RefreshRate, _Data)
                     End If
 

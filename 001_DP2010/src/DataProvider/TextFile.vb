@@ -720,7 +720,7 @@ Public Class TextFile
 
         RaiseEvent LogDebug("OpenData " & _Filename)
 
-        File = AbsoluteOrRelativeFilename(_Filename, _PresentationFilename)
+        File = ReplaceSystemFolders(_Filename, _PresentationFilename)
 
         ' ccRetries is 1, so the loop runs once: the pause branch is never reached and the first
         ' exception is rethrown.

@@ -706,7 +706,7 @@ Public Class XMLFile
     ' refresh on. A hit clears _NeedsRefresh so this call does not download.
     If _Data Is Nothing And _UseDataCaching = True And _ContinuousRefresh = True Then
       ' no data from before
-      Dim co As New DP2010.DataProvider.Cache
+      Dim co As New DP2010.Cache
       Dim myData As DataTable = co.ReadCache(Me.GUID, _PresentationFilename, _QueryID, _ContinuousRefresh, _RefreshRate)
       If Not myData Is Nothing Then
         _Data = myData
@@ -756,7 +756,7 @@ Public Class XMLFile
 
   Public Sub OpenData()
     RaiseEvent LogDebug("OpenData " & _Filename)
-    Dim myFile As String = AbsoluteOrRelativeFilename(_Filename, _PresentationFilename)
+    Dim myFile As String = ReplaceSystemFolders(_Filename, _PresentationFilename)
   
     ' ccRetries is 1, so the loop runs once and the first failure is rethrown. The sleep and
     ' Continue path only runs if ccRetries is raised.
@@ -800,7 +800,7 @@ Public Class XMLFile
           _Data = newDT
 
           If _UseDataCaching = True Then
-            Dim co As New DP2010.DataProvider.Cache
+            Dim co As New DP2010.Cache
             co.WriteCache(GUID, _PresentationFilename, _QueryID, _ContinuousRefresh, _RefreshRate, _Data)
 
           End If
@@ -847,7 +847,7 @@ Public Class XMLFile
 
           ' The path is always resolved from _Filename against the presentation path. [file] only
           ' gates the work and selects the retry mode.
-          myFile = AbsoluteOrRelativeFilename(_Filename, _PresentationFilename)
+          myFile = ReplaceSystemFolders(_Filename, _PresentationFilename)
 
           Dim oClient As New WebClient
 

@@ -899,7 +899,7 @@ Public Class oData
     Public Sub OpenData()
 
         RaiseEvent LogDebug("OpenData " & _URI)
-        Dim File As String = AbsoluteOrRelativeFilename(_URI, _PresentationFilename)
+        Dim File As String = ReplaceSystemFolders(_URI, _PresentationFilename)
         Dim i As Integer
         ' With ccRetries at 1 this loop runs once, and a failure is rethrown at once. The 25 ms
         ' pause only comes into play with a higher count.

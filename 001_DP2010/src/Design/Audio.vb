@@ -17,7 +17,7 @@ Public Class Audio
 
     End Sub
 
-    Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, Tag As String)
+    Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, Optional Tag As String = "")
         _Presentation = Presentation
         _Shape = Shape
     End Sub

@@ -10,7 +10,7 @@ Public Class Chart
     Private _Shape As Microsoft.Office.Interop.PowerPoint.Shape
     Private _PowerPointVersion As Integer
 
-    Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, Tag As String)
+    Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, Optional Tag As String = "")
         _Presentation = Presentation
         _Shape = Shape
         ' Without a presentation the version stays 0. The major number is the text before the

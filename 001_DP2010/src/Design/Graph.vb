@@ -12,7 +12,7 @@ Public Class Graph
   Private _Shape As PowerPoint.Shape
   Private _PowerPointVersion As Integer
 
-  Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+  Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
 
     _Presentation = Presentation
     _Shape = Shape

@@ -14,7 +14,7 @@ Public Class Image
   Public Sub New()
   End Sub
 
-  Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+  Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
 
     _Presentation = Presentation
     _Shape = Shape

@@ -21,7 +21,7 @@ Namespace Design
         Public Sub New()
 
         End Sub
-        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
             _Presentation = Presentation
             _Shape = Shape
         End Sub
@@ -218,7 +218,7 @@ Namespace Design
         Public Sub New()
 
         End Sub
-        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
             _Presentation = Presentation
             _Shape = Shape
         End Sub

@@ -9,7 +9,7 @@ Namespace Design
 Public Class Shape
     Private _Presentation As PowerPoint.Presentation
     Private _Shape As PowerPoint.Shape
-    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
         _Presentation = Presentation
         _Shape = Shape
     End Sub

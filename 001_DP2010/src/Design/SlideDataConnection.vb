@@ -18,8 +18,8 @@ Namespace Design
     Public Class SlideDataConnection
 
 
-        Private _Slide As Slide
-        Private _Presentation As Presentation
+        Private _Slide As PowerPoint.Slide
+        Private _Presentation As PowerPoint.Presentation
         Private _ID As Double
         Private _ScrollEnabled As Boolean
         Private _ScrollStep As Double
@@ -31,7 +31,7 @@ Namespace Design
         Private _GroupBy As Boolean
         Private _GroupByColumn As String
 
-        Public Sub New(ByVal Slide As Slide, ByVal SlideID As Double)
+        Public Sub New(ByVal Slide As PowerPoint.Slide, ByVal SlideID As Double)
             _Slide = Slide
             _ID = SlideID
         End Sub
@@ -40,7 +40,7 @@ Namespace Design
         ''' With no slide the ID is 0, and WriteTag writes to the presentation's tags instead of a
         ''' slide's.
         ''' </summary>
-        Public Sub New(ByVal p As Presentation)
+        Public Sub New(ByVal p As PowerPoint.Presentation)
             _Presentation = p
             _ID = 0
         End Sub

@@ -7,8 +7,8 @@ Namespace Design
 ''' Stores the formatting, the rules and the fill settings of a table's cells in the tags of its shape
 ''' </summary>
 Public Class Table
-    Dim _Presentation As Presentation
-    Dim _Shape As Shape
+    Dim _Presentation As PowerPoint.Presentation
+    Dim _Shape As PowerPoint.Shape
     Dim _IsShapeOnMaster As Boolean
     Dim _ShapeTags As NameValueCollection
     Private Sub FillTags()
@@ -75,7 +75,7 @@ Public Class Table
     Public Function IsShapeOnMaster() As Boolean
         Return _IsShapeOnMaster
     End Function
-    Public Sub New(ByVal Presentation As Presentation, ByVal Shape As Shape, ByVal Tag As String)
+    Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
         _Presentation = Presentation
         _Shape = Shape
         _IsShapeOnMaster = modFunctions.IsShapeOnMaster(_Shape)

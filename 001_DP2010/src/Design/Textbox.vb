@@ -15,7 +15,7 @@ Namespace Design
         Private _CacheRead As Boolean = False
         Private _TagCache As Specialized.NameValueCollection
 
-        Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal Tag As String)
+        Public Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, Shape As Microsoft.Office.Interop.PowerPoint.Shape, Optional ByVal Tag As String = "")
 
             _Presentation = Presentation
             _Shape = Shape

@@ -12,7 +12,7 @@ Public Class Video
     Sub New()
     End Sub
 
-    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, ByVal Tag As String)
+    Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal Shape As PowerPoint.Shape, Optional ByVal Tag As String = "")
         _Presentation = Presentation
         _Shape = Shape
     End Sub

@@ -175,7 +175,7 @@ Public Class Audio
 
                         ' The path is resolved against the presentation's file name before the
                         ' comparison, so the tag holds the resolved form.
-                        NewPath = AbsoluteOrRelativeFilename(NewPath, _ActivePresentationFilename)
+                        NewPath = ReplaceSystemFolders(NewPath, _ActivePresentationFilename)
                     End If
 
                     ' A missing tag gives Nothing, which VB string comparison treats as equal to

@@ -30,24 +30,6 @@ Namespace Runtime
 
 Partial Public Class Chart
 
-    Private _Shape As Microsoft.Office.Interop.PowerPoint.Shape
-    Private _SlideNumber As Double
-    Private _CopyColumnNameInFirstRow As Boolean
-    Private _AdjustNumberOfRows As Boolean
-    Private _AdjustNumberOfColumns As Boolean
-    Private _StartFillingRowsAt As Double
-    Private _StartFillingColumnsAt As Double
-    Private _ActivateDataSheetWhenUpdating As Boolean
-    Private _ManualDataSelection As Boolean
-    Private _DataTable As System.Data.DataTable
-    Private _WillScroll As Boolean
-    Private _ScrollPosition As Double
-    Private _ScrollSize As Double
-    Private _SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape
-    Private _PowerPointVersion As Integer
-    Private _LastSourceRange As String
-    Private _MakeDataSheetVisible As Boolean
-    Private _ResetRange As Boolean
 
     Public Sub Apply_v130()
 

@@ -104,8 +104,8 @@ Partial Public Class Chart
             Throw ex
         End Try
     End Function
-    Public WriteOnly Property SlideProperties() As DP2010.Runtime.Slide
-        Set(ByVal Value As DP2010.Runtime.Slide)
+    Public WriteOnly Property SlideProperties() As DP2010.Slide
+        Set(ByVal Value As DP2010.Slide)
             _SlideProperties = Value
         End Set
     End Property

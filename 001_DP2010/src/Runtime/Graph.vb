@@ -6,7 +6,7 @@ Public Class Graph
     Private _Alive As Boolean
     Private _SlideNumber As Double
     Private _Designing As Boolean
-    Private _SlideProperties As Design.Slide
+    Private _SlideProperties As DP2010.Slide
     Private _DataConnectionID As Double
     Private _CopyColumnNameInFirstRow As Boolean
     Private _AdjustNumberOfRows As Boolean
@@ -115,8 +115,8 @@ Public Class Graph
         End Try
     End Function
 
-    Public WriteOnly Property SlideProperties As Design.Slide
-        Set(ByVal value As Design.Slide)
+    Public WriteOnly Property SlideProperties As DP2010.Slide
+        Set(ByVal value As DP2010.Slide)
             _SlideProperties = value
         End Set
     End Property

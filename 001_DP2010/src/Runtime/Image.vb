@@ -11,7 +11,7 @@ Public Class Image
     Private _ActivePresentationFilename As String
     Private _Shape As Microsoft.Office.Interop.PowerPoint.Shape
     Private _Alive As Boolean
-    Private _SlideProperties As DP2010.Design.Slide
+    Private _SlideProperties As DP2010.Slide
     Private _DataConnectionID As Double
     Private _Column As String
     Private _RowNumber As Double
@@ -64,13 +64,13 @@ Public Class Image
         End If
 
         Dim _Presentation As Microsoft.Office.Interop.PowerPoint.Presentation = CType(_Shape.Parent.parent, Microsoft.Office.Interop.PowerPoint.Presentation)
-        Dim DPPresentation As New DP2010.Design.Presentation(_Presentation)
+        Dim DPPresentation As New DP2010.Presentation(_Presentation)
         _IntelligentRefreshing = DPPresentation.IntelligentRefreshing
 
     End Sub
 
-    Public WriteOnly Property SlideProperties() As Design.Slide
-        Set(value As Design.Slide)
+    Public WriteOnly Property SlideProperties() As DP2010.Slide
+        Set(value As DP2010.Slide)
             _SlideProperties = value
         End Set
     End Property
@@ -201,7 +201,7 @@ Public Class Image
                     End Select
 
                     ' A relative name is resolved against the presentation's file.
-                    _NewValue = modFunctions.AbsoluteOrRelativeFilename(_NewValue, _ActivePresentationFilename)
+                    _NewValue = ReplaceSystemFolders(_NewValue, _ActivePresentationFilename)
 
                     Try
                         ' A missing local file becomes an empty value, which hides the shape. URLs
@@ -267,7 +267,7 @@ Public Class Image
                         ' The sound is queued only after a change outside design mode, and only
                         ' when the sound file exists and an audio queue has been created.
                         If _PlayNotification Then
-                            If (_NotificationSound Is Nothing OrElse _NotificationSound = "") = False AndAlso System.IO.File.Exists(modFunctions.AbsoluteOrRelativeFilename(_NotificationSound, _ActivePresentationFilename)) Then
+                            If (_NotificationSound Is Nothing OrElse _NotificationSound = "") = False AndAlso System.IO.File.Exists(ReplaceSystemFolders(_NotificationSound, _ActivePresentationFilename)) Then
                                 If modVariables.AudioQueue IsNot Nothing Then
                                     Dim Item As New modVariables.AudioQueueJob
                                     Item.AddAudioFile(_NotificationSound)

@@ -14,7 +14,7 @@ Public Class [Object]
 	Dim _SlideNumber As Double
 	Dim _Designing As Boolean
 	Dim _ActivePresentationFilename As String
-	Dim _SlideProperties As DP2010.Design.Slide
+	Dim _SlideProperties As DP2010.Slide
 	Dim _DataConnectionID As Double
 	Dim _Column As String
 	Dim _RowNumber As Double
@@ -170,7 +170,7 @@ Public Class [Object]
 							Case DP2010.Design.Object.enumObjectColumnContains.FolderFilename
 								ObjectFile = ObjectFile & _ObjectColumnContainsExtension
 						End Select
-						ObjectFile = AbsoluteOrRelativeFilename(ObjectFile, _ActivePresentationFilename)
+						ObjectFile = ReplaceSystemFolders(ObjectFile, _ActivePresentationFilename)
 					End If
 					' Only a changed source is written and updated, so repeated ticks on the same
 					' row leave the link alone.

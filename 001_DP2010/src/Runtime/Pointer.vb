@@ -15,7 +15,7 @@ Public Class Pointer
 	Dim _SlideNumber As Double
 	Dim _Designing As Boolean
 	Dim _ActivePresentationFilename As String
-	Dim _SlideProperties As DP2010.Design.Slide
+	Dim _SlideProperties As DP2010.Slide
 	Dim _DataConnectionID As Double
 	Dim _ColumnX As String
 	Dim _ColumnY As String

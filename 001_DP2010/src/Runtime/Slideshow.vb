@@ -44,7 +44,7 @@ Namespace Runtime
         Public Sub StartSlideShow(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow, ByVal DataServer As Server)
             Dim RuntimeShape As SlideShowControl
             Dim Pres As Microsoft.Office.Interop.PowerPoint.Presentation
-            Dim PresProps As Design.Presentation
+            Dim PresProps As DP2010.Presentation
             Try
                 ' Saved is read before anything below changes the presentation. Hiding slides,
                 ' changing transitions and adding update-control text boxes all modify it.
@@ -65,7 +65,7 @@ Namespace Runtime
                 '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
                 Pres = Wn.Presentation
-                PresProps = New Design.Presentation(Pres, _DataServer)
+                PresProps = New DP2010.Presentation(Pres, _DataServer)
 
                 ' Upper bound is Slides.Count, so the array has Count + 1 flags (5 slides gives
                 ' indices 0 to 5). It is indexed by SlideNumber, and index 0 is not used by
@@ -81,7 +81,7 @@ Namespace Runtime
                 '++++++++++++++++++++++++ step 1 if visible slide is scrolling    +++++++++++++++++++++
                 '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
-                Dim SlideProps As Design.Slide
+                Dim SlideProps As DP2010.Slide
                 _SlidesVisible = New Collection
                 Dim IsScrolling As Boolean
                 Dim SeenSomethingScrolling As Boolean
@@ -129,7 +129,7 @@ Namespace Runtime
                         '++++++++++++++++++++++++ set slide properties +++++++++++++++++++++++++++++++++++++++
                         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
-                        SlideProps = New Design.Slide(Pres, Slide.SlideIndex, "")
+                        SlideProps = New DP2010.Slide(Pres, Slide.SlideIndex, "")
                         Dim SlideIsScrolling As Boolean = False
 
                         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
@@ -336,7 +336,7 @@ Namespace Runtime
         ''' hide and show rules. It updates the two ByRef scrolling flags. Shape types not listed
         ''' here are ignored.
         ''' </summary>
-        Private Sub StartSlideShowShape(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As Design.Presentation, ByVal slideprops As Design.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
+        Private Sub StartSlideShowShape(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As DP2010.Presentation, ByVal slideprops As DP2010.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
 
             Dim Pres As Microsoft.Office.Interop.PowerPoint.Presentation = Wn.Presentation
             Dim Shape As New Design.Shape(Pres, sh, "")
@@ -368,7 +368,7 @@ Namespace Runtime
                     RuntimeShape = New SlideShowControl
 
                     Dim Textbox As New Design.Textbox(Pres, sh, "")
-                    Dim Slide As New Design.Slide(Pres, sl.SlideIndex, "")
+                    Dim Slide As New DP2010.Slide(Pres, sl.SlideIndex, "")
                     Dim Data As DataTable = _DataServer.GetData(presentationprops.Name, Textbox.DataConnectionID)
                     Dim TextboxSlideShow As New Textbox(False, sh, Textbox.DataConnectionID, Textbox.Column, Textbox.RowNumber, Textbox.NoRowText, Textbox.EmptyText, Textbox.PrefixText, Textbox.SuffixText, Textbox.Alternate, Textbox.AlternateInterval, Textbox.LimitTextLength, Textbox.LimitTextMaximumLength, Textbox.AutoAdjustFontSize, Textbox.DynamicFontSizeMinimumCharacters, Textbox.DynamicFontSizeMaximumCharacters, Textbox.DynamicFontSizeMinimumFont, Textbox.DynamicFontSizeMaximumFont, Textbox.IsTicker, Textbox.TickerDuration, Textbox.TickerDirection, Textbox.TickerRepeatText, Textbox.Formatting, Textbox.Rules, Data, Textbox.PlayNotification, Textbox.NotificationSound, Textbox.UseVoiceQueueNumbers, Textbox.UseTextToSpeech, Textbox.VoiceName, Textbox.VoiceText, Textbox.VoiceSayValue, Textbox.VoicePrefix, Textbox.VoiceSuffix)
                     ' The refresh rate comes from the slide's settings for this connection, so
@@ -908,7 +908,7 @@ Namespace Runtime
         ''' Handles a grouped shape as a whole. Only meter groups are bound. Every other group type
         ''' is left to the per-item pass in StartSlideShow.
         ''' </summary>
-        Private Sub StartSlideShowGroup(ByVal pres As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As Design.Presentation, ByVal slideprops As Design.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
+        Private Sub StartSlideShowGroup(ByVal pres As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As DP2010.Presentation, ByVal slideprops As DP2010.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
 
             Dim Shape As New Design.Shape(pres, sh, "")
 
@@ -972,7 +972,7 @@ Namespace Runtime
         ''' have no slide properties, no refresh rate, no scrolling and no hide rules. SlideNumber
         ''' -1 keeps them out of per-slide activation and scrolling.
         ''' </summary>
-        Private Sub StartSlideShowSlideMasterShape(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As Design.Presentation, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape)
+        Private Sub StartSlideShowSlideMasterShape(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As DP2010.Presentation, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape)
 
             Dim Pres As Microsoft.Office.Interop.PowerPoint.Presentation = Wn.Presentation
             Dim Shape As New Design.Shape(Pres, sh, "")
@@ -1092,7 +1092,7 @@ Namespace Runtime
         ''' Same as StartSlideShowGroup for meter groups, but the control is keyed and numbered by
         ''' the slide passed in rather than by -1.
         ''' </summary>
-        Private Sub StartSlideShowSlideMasterGroup(ByVal pres As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As Design.Presentation, ByVal slideprops As Design.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
+        Private Sub StartSlideShowSlideMasterGroup(ByVal pres As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal RuntimeShape As SlideShowControl, ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal presentationprops As DP2010.Presentation, ByVal slideprops As DP2010.Slide, ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSlide As SlideShowSlide, ByVal SlideUpdateControl As Microsoft.Office.Interop.PowerPoint.Shape, ByRef SeenSomethingScrolling As Boolean, ByRef SlideIsScrolling As Boolean)
 
             Dim Shape As New Design.Shape(pres, sh, "")
 
@@ -1467,7 +1467,7 @@ Namespace Runtime
         ''' True only when this connection is listed among the slide's own data connections with
         ''' scrolling turned on. A connection the slide does not list never scrolls.
         ''' </summary>
-        Private Function IsShapeScrolling(ByVal DataConnectionID As Double, ByVal SlideProps As Design.Slide) As Boolean
+        Private Function IsShapeScrolling(ByVal DataConnectionID As Double, ByVal SlideProps As DP2010.Slide) As Boolean
             Dim SlideDataConnection As Design.SlideDataConnection
             For Each SlideDataConnection In SlideProps.SlideDataConnections
                 If DataConnectionID = SlideDataConnection.ID Then

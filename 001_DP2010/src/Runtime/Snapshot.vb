@@ -81,7 +81,7 @@ Public Class Snapshot
         ' shapes and SetGeneratedPresentation change the open base.
         Dim sourceSaved As Microsoft.VisualBasic.TriState = Microsoft.VisualBasic.TriState.True
 
-        Dim currentSavedPresentation As DP2010.Runtime.Presentation
+        Dim currentSavedPresentation As DP2010.Presentation
 
         ' The runtime rethrows ThreadAbortException at the end of its handler anyway. Catching it
         ' first keeps an abort from being logged, auto-saved or reported as Completed(False).
@@ -293,7 +293,7 @@ Public Class Snapshot
             ' The last slide with a master scrolling connection wins, and so does the last slide
             ' with a master shape. The two may come from different slides.
             For Each sl As Microsoft.Office.Interop.PowerPoint.Slide In _BasePresentation.Slides
-                Dim slprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_BasePresentation, sl.SlideIndex)
+                Dim slprop As DP2010.Slide = New DP2010.Slide(_BasePresentation, sl.SlideIndex)
                 If slprop.MasterScrollingConnection IsNot Nothing Then
                     snapshotconnection = slprop.MasterScrollingConnection
                 End If
@@ -455,7 +455,7 @@ Public Class Snapshot
         Dim work As Double = 0
 
         For Each sl As Microsoft.Office.Interop.PowerPoint.Slide In _BasePresentation.Slides
-            Dim slprop As New DP2010.Runtime.Slide(_BasePresentation, sl.SlideIndex)
+            Dim slprop As New DP2010.Slide(_BasePresentation, sl.SlideIndex)
             Dim firstpagefound As Boolean = False
             If slprop.IsDataScrolling Then
                 For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In sl.Shapes
@@ -481,7 +481,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Adds one slide's extra page count to Slides, unless _SlideAlreadyDuplicated is already set.
     ''' </summary>
-    Private Sub CalculateWorkShape(ByVal BaseShape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal _BaseSlideProperties As DP2010.Runtime.Slide, ByRef _SlideAlreadyDuplicated As Boolean, ByRef Slides As Double)
+    Private Sub CalculateWorkShape(ByVal BaseShape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal _BaseSlideProperties As DP2010.Slide, ByRef _SlideAlreadyDuplicated As Boolean, ByRef Slides As Double)
         Dim param As DP2010.Design.Shape = New DP2010.Design.Shape(Me._BasePresentation, BaseShape)
         Dim _dt As DataTable
 
@@ -557,7 +557,7 @@ Public Class Snapshot
     ''' Each copy is inserted right after the same slide, so the copy made last ends up first and
     ''' the pages read in ascending order.
     ''' </summary>
-    Private Sub ProcessSlideDataScrollingOLD(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Runtime.Slide)
+    Private Sub ProcessSlideDataScrollingOLD(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Slide)
         Dim masterconn As DP2010.Design.SlideDataConnection = SlideProperties.MasterScrollingConnection
         Dim mastershape As Microsoft.Office.Interop.PowerPoint.Shape = SlideProperties.MasterShape
         Dim slidecount As Double = 0
@@ -1002,7 +1002,7 @@ Public Class Snapshot
         Dim endscrolloverpageslidenumber As Integer
 
         For Each sl As Microsoft.Office.Interop.PowerPoint.Slide In _BasePresentation.Slides
-            Dim slprop As New DP2010.Runtime.Slide(_BasePresentation, sl.SlideIndex)
+            Dim slprop As New DP2010.Slide(_BasePresentation, sl.SlideIndex)
             Dim sc As DP2010.Design.SlideDataConnection = slprop.MasterScrollingConnection
             Dim mastershape As Microsoft.Office.Interop.PowerPoint.Shape = slprop.MasterShape
             ' Only slides that scroll and have both a master connection and a master shape are
@@ -1192,7 +1192,7 @@ Public Class Snapshot
             Dim ssssconninfo As Microsoft.VisualBasic.Collection
             ssssconninfo = New Microsoft.VisualBasic.Collection
             For Each l As Microsoft.Office.Interop.PowerPoint.Slide In _BasePresentation.Slides
-                Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_BasePresentation, l.SlideIndex)
+                Dim sldprop As DP2010.Slide = New DP2010.Slide(_BasePresentation, l.SlideIndex)
                 For Each mc As DP2010.Design.SlideDataConnection In sldprop.SlideDataConnections
                     Dim ssssconn As Snapshot.SnapShotSaveSlideConnectionInfo = New Snapshot.SnapShotSaveSlideConnectionInfo
                     ssssconn.SlideIndex = l.SlideIndex
@@ -1326,7 +1326,7 @@ Public Class Snapshot
 
     Private Sub RefreshSnapShotSaveAsSlide(ByVal sl As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SSSSConnInfo As Microsoft.VisualBasic.Collection)
         Try
-            Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_SnapshotPresentation, sl.SlideIndex)
+            Dim sldprop As DP2010.Slide = New DP2010.Slide(_SnapshotPresentation, sl.SlideIndex)
             For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In sl.Shapes
                 If sh.Type = Microsoft.Office.Core.MsoShapeType.msoGroup Then
                     For Each subsh As Microsoft.Office.Interop.PowerPoint.Shape In sh.GroupItems
@@ -1346,7 +1346,7 @@ Public Class Snapshot
     ''' Looks up the LastValue in this slide's entry for the shape's connection and fills the shape
     ''' with that page.
     ''' </summary>
-    Private Sub RefreshSnapShotSaveAsShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal SlideIndex As Integer, ByVal SSSSConnInfo As Microsoft.VisualBasic.Collection)
+    Private Sub RefreshSnapShotSaveAsShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal SlideIndex As Integer, ByVal SSSSConnInfo As Microsoft.VisualBasic.Collection)
         ' Stays -1 for shape types not listed below.
         Dim DataConnectionID As Integer = -1
         Dim IncrementedScrollStep As Integer = -1
@@ -1423,7 +1423,7 @@ Public Class Snapshot
     ''' Moves the textbox to the current page as design row + LastValue - 1. For example, design row
     ''' 2 with LastValue 11 gives row 12.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsTextbox(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsTextbox(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the textbox properties
         Dim p As New DP2010.Design.Textbox(Me._BasePresentation, sh)
@@ -1445,7 +1445,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsImage(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsImage(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the image properties
         Dim p As New DP2010.Design.Image(Me._BasePresentation, sh)
@@ -1466,7 +1466,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsObject(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsObject(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the object properties
         Dim p As New DP2010.Design.Object(Me._BasePresentation, sh)
@@ -1487,7 +1487,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsMeter(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsMeter(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the meter properties
         Dim p As New DP2010.Design.Meter(Me._BasePresentation, sh)
@@ -1509,7 +1509,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsPointer(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsPointer(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the pointer properties
         Dim p As New DP2010.Design.Pointer(Me._BasePresentation, sh)
@@ -1531,7 +1531,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsAudio(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsAudio(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the audio properties
         Dim p As New DP2010.Design.Audio(Me._BasePresentation, sh)
@@ -1552,7 +1552,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Uses the same row rule as the textbox: design row + LastValue - 1.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsVideo(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsVideo(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the video properties
         Dim p As New DP2010.Design.Video(Me._BasePresentation, sh)
@@ -1576,7 +1576,7 @@ Public Class Snapshot
     ''' ScrollStep 10 gives rows 11 to 20. ScrollStep comes from the slide connection with the
     ''' table's ID, or is 1 when there is none.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsTable(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsTable(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the table properties
         Dim p As New DP2010.Design.Table(Me._BasePresentation, sh)
@@ -1604,7 +1604,7 @@ Public Class Snapshot
     ''' <summary>
     ''' The chart gets ScrollStep rows starting at LastValue, as the table does.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsChart(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsChart(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the chart properties
         Dim p As New DP2010.Design.Chart(Me._BasePresentation, sh)
@@ -1633,7 +1633,7 @@ Public Class Snapshot
     ''' <summary>
     ''' The graph gets ScrollStep rows starting at LastValue, as the table does.
     ''' </summary>
-    Private Sub ProcessSnapShotSaveAsGraph(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal IncrementedScrollStep As Integer)
+    Private Sub ProcessSnapShotSaveAsGraph(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal IncrementedScrollStep As Integer)
 
         'get the graph properties
         Dim p As New DP2010.Design.Graph(Me._BasePresentation, sh)
@@ -1665,7 +1665,7 @@ Public Class Snapshot
         ' Slide settings come from the duplicated slide in the snapshot. An error on one shape
         ' ends the loop for the rest of the slide and is only logged.
         Try
-            Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_SnapshotPresentation, sl.SlideIndex)
+            Dim sldprop As DP2010.Slide = New DP2010.Slide(_SnapshotPresentation, sl.SlideIndex)
 
             For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In sl.Shapes
                 If sh.Type = Microsoft.Office.Core.MsoShapeType.msoGroup Then
@@ -1688,7 +1688,7 @@ Public Class Snapshot
     ''' Row-based shapes advance by one scroll step, while tables, charts and graphs take their rows
     ''' from ScrollingIndex.
     ''' </summary>
-    Private Sub ProcessDuplicatedScrollOverShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal ScrollingIndex As Integer)
+    Private Sub ProcessDuplicatedScrollOverShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal ScrollingIndex As Integer)
         Dim shProp As Design.Shape = New DP2010.Design.Shape(Me._BasePresentation, sh)
         Select Case shProp.ShapeType
             Case DP2010.Design.Shape.enumShapeType.Textbox
@@ -1717,7 +1717,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Returns the scrollstep of a shape based on its dataconnectionid
     ''' </summary>
-    Private Function ScrollStepOfAShape(ByVal DataConnectionID As Integer, ByVal sldprop As DP2010.Runtime.Slide) As Integer
+    Private Function ScrollStepOfAShape(ByVal DataConnectionID As Integer, ByVal sldprop As DP2010.Slide) As Integer
         ' Returns 1 when the slide has no connection with this ID, so such shapes move one row per
         ' copy.
         For Each p As DP2010.Design.SlideDataConnection In sldprop.SlideDataConnections
@@ -1731,7 +1731,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated textbox by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedTextbox(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedTextbox(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the textbox properties
         Dim p As New DP2010.Design.Textbox(Me._BasePresentation, sh)
@@ -1755,7 +1755,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated image by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedImage(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedImage(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the image properties
         Dim p As New DP2010.Design.Image(Me._BasePresentation, sh)
@@ -1779,7 +1779,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated object by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedObject(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedObject(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the object properties
         Dim p As New DP2010.Design.Object(Me._BasePresentation, sh)
@@ -1804,7 +1804,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated meter by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedMeter(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedMeter(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the meter properties
         Dim p As New DP2010.Design.Meter(Me._BasePresentation, sh)
@@ -1828,7 +1828,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated pointer by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedPointer(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedPointer(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the pointer properties
         Dim p As New DP2010.Design.Pointer(Me._BasePresentation, sh)
@@ -1853,7 +1853,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated audio by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedAudio(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedAudio(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the audio properties
         Dim p As New DP2010.Design.Audio(Me._BasePresentation, sh)
@@ -1877,7 +1877,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated video by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedVideo(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide)
+    Private Sub ProcessDuplicatedVideo(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide)
 
         'get the video properties
         Dim p As New DP2010.Design.Video(Me._BasePresentation, sh)
@@ -1902,7 +1902,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments the properties of a duplicated table by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedTable(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal ScrollingIndex As Integer)
+    Private Sub ProcessDuplicatedTable(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal ScrollingIndex As Integer)
 
         'get the table properties
         Dim p As New DP2010.Design.Table(Me._BasePresentation, sh)
@@ -1933,7 +1933,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Chart pages follow the same row rule as tables: page v starts at (v - 1) * ScrollStep + 1.
     ''' </summary>
-    Private Sub ProcessDuplicatedChart(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal ScrollingIndex As Integer)
+    Private Sub ProcessDuplicatedChart(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal ScrollingIndex As Integer)
 
         'get the chart properties
         Dim p As New DP2010.Design.Chart(Me._BasePresentation, sh)
@@ -1963,7 +1963,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Graph pages follow the same row rule as tables: page v starts at (v - 1) * ScrollStep + 1.
     ''' </summary>
-    Private Sub ProcessDuplicatedGraph(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal ScrollingIndex As Integer)
+    Private Sub ProcessDuplicatedGraph(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal ScrollingIndex As Integer)
 
         'get the graph properties
         Dim p As New DP2010.Design.Graph(Me._BasePresentation, sh)
@@ -1993,7 +1993,7 @@ Public Class Snapshot
     ''' <summary>
     ''' Increments all duplicated shapes by the scrollstep
     ''' </summary>
-    Private Sub ProcessDuplicatedShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Runtime.Slide, ByVal ScrollingIndex As Integer)
+    Private Sub ProcessDuplicatedShape(ByVal sh As Microsoft.Office.Interop.PowerPoint.Shape, ByVal sldprop As DP2010.Slide, ByVal ScrollingIndex As Integer)
         ' Each shape has its own Try, so a failing shape is logged and the other shapes on the
         ' slide are still filled. Only shapes with DataPointEnabled are changed.
         Try
@@ -2033,7 +2033,7 @@ Public Class Snapshot
     Private Sub IncrementDuplicatedSlide(ByVal BaseSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal DuplicatedSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal ScrollingIndex As Integer)
         ' Scroll steps come from the connections of the base slide, not of the copy.
         Try
-            Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_BasePresentation, BaseSlide.SlideIndex)
+            Dim sldprop As DP2010.Slide = New DP2010.Slide(_BasePresentation, BaseSlide.SlideIndex)
 
             For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In DuplicatedSlide.Shapes
                 If sh.Type = Microsoft.Office.Core.MsoShapeType.msoGroup Then
@@ -2055,7 +2055,7 @@ Public Class Snapshot
     Private Sub IncrementDuplicatedScrollOverSlides(ByVal BaseSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal DuplicatedSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal ScrollingIndex As Integer)
         ' Scroll steps come from the connections of the base slide, not of the copy.
         Try
-            Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(_BasePresentation, BaseSlide.SlideIndex)
+            Dim sldprop As DP2010.Slide = New DP2010.Slide(_BasePresentation, BaseSlide.SlideIndex)
 
             For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In DuplicatedSlide.Shapes
                 If sh.Type = Microsoft.Office.Core.MsoShapeType.msoGroup Then
@@ -2071,7 +2071,7 @@ Public Class Snapshot
         End Try
     End Sub
 
-    Private Sub ProcessSlideDataScrolling2(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Runtime.Slide)
+    Private Sub ProcessSlideDataScrolling2(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Slide)
         Dim masterconn As DP2010.Design.SlideDataConnection = SlideProperties.MasterScrollingConnection
         Dim mastershape As Microsoft.Office.Interop.PowerPoint.Shape = SlideProperties.MasterShape
     End Sub
@@ -2082,7 +2082,7 @@ Public Class Snapshot
     ''' _SnapshotSlideOffset maps base indexes to snapshot indexes and grows by the number of copies
     ''' made.
     ''' </summary>
-    Private Sub ProcessSlideDataScrolling(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Runtime.Slide)
+    Private Sub ProcessSlideDataScrolling(ByVal Slide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SlideProperties As DP2010.Slide)
         Dim masterconn As DP2010.Design.SlideDataConnection = SlideProperties.MasterScrollingConnection
         Dim mastershape As Microsoft.Office.Interop.PowerPoint.Shape = SlideProperties.MasterShape
         Dim slidecount As Double = 0
@@ -2599,7 +2599,7 @@ Public Class Snapshot
     ''' </summary>
     Private Sub ProcessOtherShapes(ByVal BaseSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SnapshotSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal MasterShape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal MasterConnection As DP2010.Design.SlideDataConnection, ByVal MasterDataTable As DataTable, ByVal MasterRowNumber As Double)
 
-        Dim sldprop As DP2010.Runtime.Slide = New DP2010.Runtime.Slide(Me._BasePresentation, BaseSlide.SlideIndex)
+        Dim sldprop As DP2010.Slide = New DP2010.Slide(Me._BasePresentation, BaseSlide.SlideIndex)
 
         For Each sh As Microsoft.Office.Interop.PowerPoint.Shape In SnapshotSlide.Shapes
             If sh.Type = Microsoft.Office.Core.MsoShapeType.msoGroup Then
@@ -2613,7 +2613,7 @@ Public Class Snapshot
 
     End Sub
 
-    Private Sub ProcessOtherShapesRealShape(ByVal BaseSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SnapshotSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal MasterShape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal MasterConnection As DP2010.Design.SlideDataConnection, ByVal MasterDataTable As DataTable, ByVal MasterRowNumber As Double, ByVal sldprop As DP2010.Runtime.Slide, ByVal Shape As Microsoft.Office.Interop.PowerPoint.Shape)
+    Private Sub ProcessOtherShapesRealShape(ByVal BaseSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal SnapshotSlide As Microsoft.Office.Interop.PowerPoint.Slide, ByVal MasterShape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal MasterConnection As DP2010.Design.SlideDataConnection, ByVal MasterDataTable As DataTable, ByVal MasterRowNumber As Double, ByVal sldprop As DP2010.Slide, ByVal Shape As Microsoft.Office.Interop.PowerPoint.Shape)
 
         Dim of_slide As Microsoft.Office.Interop.PowerPoint.Slide
         Dim tf_slide As Microsoft.Office.Interop.PowerPoint.Slide

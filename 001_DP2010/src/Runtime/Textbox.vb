@@ -593,7 +593,7 @@ Public Class Textbox
                             Dim Filename As String = Folder & Value & ".wav"
                             If IO.File.Exists(Filename) = False Then
                                 Dim P As Microsoft.Office.Interop.PowerPoint.Presentation = _SlideShowWindow.Presentation
-                                Filename = modFunctions.AbsoluteOrRelativeFilename(_NotificationSound, P.FullName)
+                                Filename = ReplaceSystemFolders(_NotificationSound, P.FullName)
                             End If
 
                             If IO.File.Exists(Filename) Then

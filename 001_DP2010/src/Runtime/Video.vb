@@ -172,7 +172,7 @@ Public Class Video
                         Case Design.Video.enumVideoColumnContains.FolderFilename
                             newFilename = newFilename & _VideoColumnContainsExtension
                     End Select
-                    newFilename = AbsoluteOrRelativeFilename(newFilename, _ActivePresentationFilename)
+                    newFilename = ReplaceSystemFolders(newFilename, _ActivePresentationFilename)
                 End If
 
                 'See if filename has changed
