@@ -1,0 +1,198 @@
+using System;
+using EvdeFen.Sql;
+using Xunit;
+
+namespace EvdeFen.Sql.Tests
+{
+    /// <summary>Statements of each kind the providers' callers send: parsed, walked as the providers walk them, and rebuilt.</summary>
+    public class ParserTests
+    {
+        private static SqlParser ParseOk(string sql)
+        {
+            SqlParser parser = SqlParser.Parse(sql);
+            Assert.Null(parser.failedParseException);
+            return parser;
+        }
+
+        [Theory]
+        [InlineData("SELECT * FROM Lists", "Lists")]
+        [InlineData("SELECT * FROM [My List]", "My List")]
+        [InlineData("select * from \"Tasks\" WHERE 0=1", "Tasks")]
+        public void SelectFromOneTable(string sql, string table)
+        {
+            SqlParser parser = ParseOk(sql);
+            Assert.Equal(StatementType.SELECT, parser.GetStatementType());
+            SqlQueryStatement select = parser.GetSelect();
+            Assert.Equal(table, select.GetTableName());
+            Assert.True(select.IsAsteriskQuery());
+            Assert.Equal(-1, select.GetLimit());
+            Assert.Equal(sql, parser.GetOriginal());
+        }
+
+        [Fact]
+        public void WhereTreeKeepsPrecedenceAndEveryPredicate()
+        {
+            SqlParser parser = ParseOk("SELECT a FROM t WHERE a = 1 OR b <> 'x' AND NOT c LIKE 'p\\%%' ESCAPE '\\' AND d IN (1, 2) AND e NOT IN ('z') AND f IS NULL AND g IS NOT NULL AND h BETWEEN 1 AND 5");
+            SqlCondition or = Assert.IsType<SqlCondition>(parser.GetSelect().GetCriteria());
+            Assert.Equal(SqlLogicalOperator.Or, or.GetLogicOp());
+            SqlCriteria first = Assert.IsType<SqlCriteria>(or.GetLeft());
+            Assert.Equal(ComparisonType.EQUAL, first.GetOperator());
+            Assert.Equal("a", first.GetResolvedLeftName());
+            Assert.Equal("1", first.GetRight().Evaluate().GetValueAsString(null));
+            Assert.Equal(SqlLogicalOperator.And, Assert.IsType<SqlCondition>(or.GetRight()).GetLogicOp());
+            Assert.Equal(
+                "SELECT [a] FROM [t] WHERE [a] = 1 OR [b] <> 'x' AND NOT ([c] LIKE 'p\\%%' ESCAPE '\\') AND [d] IN (1, 2) AND [e] NOT IN ('z') AND [f] IS NULL AND [g] IS NOT NULL AND [h] >= 1 AND [h] <= 5",
+                parser.GetStatement().ToString());
+        }
+
+        [Fact]
+        public void ParenthesesGroupAnOrUnderAnAnd()
+        {
+            SqlParser parser = ParseOk("SELECT * FROM t WHERE (a = 1 OR b = 2) AND c = 3");
+            SqlCondition and = Assert.IsType<SqlCondition>(parser.GetSelect().GetCriteria());
+            Assert.Equal(SqlLogicalOperator.And, and.GetLogicOp());
+            Assert.Equal(SqlLogicalOperator.Or, Assert.IsType<SqlCondition>(and.GetLeft()).GetLogicOp());
+            Assert.Equal("SELECT * FROM [t] WHERE ([a] = 1 OR [b] = 2) AND [c] = 3", parser.GetStatement().ToString());
+        }
+
+        [Fact]
+        public void SelectWithJoinsFunctionsGroupingOrderAndPaging()
+        {
+            SqlParser parser = ParseOk("SELECT x.Title AS T, COUNT(*) AS n, MAX(y.Size) FROM Lists x LEFT JOIN Items y ON x.Id = y.ListId INNER JOIN Users u ON u.Id = y.Author GROUP BY x.Title HAVING COUNT(*) > 1 ORDER BY n DESC, T LIMIT 10 OFFSET 20");
+            SqlQueryStatement select = parser.GetSelect();
+            SqlCollection<SqlColumn> columns = select.GetColumns();
+            Assert.Equal("Title", columns.Get(0).GetColumnName());
+            Assert.Equal("x", columns.Get(0).GetTableName());
+            Assert.Equal("T", columns.Get(0).GetAlias());
+            SqlFormulaColumn count = Assert.IsType<SqlFormulaColumn>(columns.Get(1));
+            Assert.Equal("COUNT", count.GetColumnName());
+            Assert.IsType<SqlWildcardColumn>(count.GetParameters().Get(0));
+            Assert.False(columns.Get(2).HasAlias());
+
+            Assert.True(select.IsJoinQuery());
+            Assert.Equal(3, select.GetTables().Size());
+            SqlJoin join = select.GetTable().GetJoin();
+            Assert.Equal(JoinType.LEFT, join.GetJoinType());
+            Assert.Equal("Items", join.GetTable().GetName());
+            Assert.Equal("Items", select.GetResolvedTableName("y"));
+            Assert.Equal(JoinType.INNER, select.GetJoins().Get(1).GetJoinType());
+
+            Assert.Equal(1, select.GetGroupBy().Size());
+            Assert.NotNull(select.GetHavingClause());
+            Assert.Equal(SortOrder.Desc, select.GetOrderBy().Get(0).GetOrder());
+            Assert.Equal("Title", select.GetResolvedColumn(null, "T").GetColumnName());
+            Assert.Equal(10, select.GetLimit());
+            Assert.Equal(20, select.GetOffset());
+            Assert.Equal(
+                "SELECT [x].[Title] AS [T], COUNT(*) AS [n], MAX([y].[Size]) FROM [Lists] AS [x] LEFT OUTER JOIN [Items] AS [y] ON [x].[Id] = [y].[ListId] INNER JOIN [Users] AS [u] ON [u].[Id] = [y].[Author] GROUP BY [x].[Title] HAVING COUNT(*) > 1 ORDER BY [n] DESC, [T] LIMIT 10 OFFSET 20",
+                select.ToString());
+        }
+
+        [Fact]
+        public void MySqlLimitFormAndUnionAndSubQueries()
+        {
+            Assert.Equal(5, ParseOk("SELECT * FROM t LIMIT 5, 10").GetSelect().GetOffset());
+            SqlParser union = ParseOk("SELECT a FROM t UNION ALL SELECT b FROM u ORDER BY 1");
+            SqlSelectUnionStatement statement = Assert.IsType<SqlSelectUnionStatement>(union.GetStatement());
+            Assert.Equal(UnionType.UNION_ALL, statement.GetUnionType());
+            Assert.Equal("t", statement.GetTableName());
+            SqlParser nested = ParseOk("SELECT * FROM (SELECT a FROM t) AS s WHERE a IN (SELECT b FROM u)");
+            Assert.True(nested.GetSelect().GetTable().IsNestedQueryTable());
+            Assert.IsType<SqlConditionInSelect>(nested.GetSelect().GetCriteria());
+            Assert.Equal("SELECT * FROM (SELECT [a] FROM [t]) AS [s] WHERE [a] IN (SELECT [b] FROM [u])", nested.GetStatement().ToString());
+        }
+
+        [Fact]
+        public void ParametersAreListedInOrderAndTakeTheirValues()
+        {
+            SqlParser parser = ParseOk("SELECT * FROM t WHERE a = @name AND b > ? ORDER BY c LIMIT @max");
+            SqlCollection<SqlValueExpression> parameters = parser.GetParameterList();
+            Assert.Equal(new[] { "@name", "?", "@max" }, new[] { parameters.Get(0).GetParameterName(), parameters.Get(1).GetParameterName(), parameters.Get(2).GetParameterName() });
+            Assert.Equal(-1, parser.GetSelect().GetLimit());
+            parameters.Get(2).UpdateValue(new SqlValue(ColumnInfo.DATA_TYPE_INTEGER, 7));
+            Assert.Equal(7, parser.GetSelect().GetLimit());
+
+            SqlParser copy = (SqlParser)parser.Clone();
+            Assert.Equal(3, copy.GetParameterList().Size());
+            Assert.NotSame(parameters.Get(0), copy.GetParameterList().Get(0));
+        }
+
+        [Fact]
+        public void InsertUpdateDeleteUpsert()
+        {
+            SqlParser insert = ParseOk("INSERT INTO [Tasks] (Title, Priority) VALUES ('Write it', @p)");
+            Assert.Equal(StatementType.INSERT, insert.GetStatementType());
+            SqlCollection<SqlColumn> columns = insert.GetInsert().GetColumns();
+            Assert.Equal("Title", columns.Get(0).GetColumnName());
+            Assert.Equal("Write it", columns.Get(0).EvaluateValue().GetValueAsString());
+            Assert.True(columns.Get(1).IsValueParameter());
+            Assert.Equal("INSERT INTO [Tasks] ([Title], [Priority]) VALUES ('Write it', @p)", insert.GetStatement().ToString());
+
+            SqlParser update = ParseOk("UPDATE Tasks SET Title = 'x', Done = Done + 1 WHERE ID = 3");
+            Assert.Equal(StatementType.UPDATE, update.GetStatementType());
+            Assert.Equal("Tasks", update.GetUpdate().GetTableName());
+            Assert.Equal(2, update.GetUpdate().GetColumns().Size());
+            Assert.Equal("UPDATE [Tasks] SET [Title] = 'x', [Done] = [Done] + 1 WHERE [ID] = 3", update.GetStatement().ToString());
+
+            SqlParser delete = ParseOk("DELETE FROM Tasks WHERE ID = @id");
+            Assert.Equal(StatementType.DELETE, delete.GetStatementType());
+            Assert.Equal("DELETE FROM [Tasks] WHERE [ID] = @id", delete.GetStatement().ToString());
+
+            SqlParser upsert = ParseOk("UPSERT INTO Tasks (ID, Title) VALUES (1, 'a')");
+            Assert.Equal(StatementType.UPSERT, upsert.GetStatementType());
+            Assert.Null(upsert.GetInsert());
+            Assert.NotNull(upsert.GetUpsert());
+        }
+
+        [Fact]
+        public void ProceduresByExecAndCall()
+        {
+            SqlParser exec = ParseOk("EXEC AddList @Name = 'Projects', @Template = 100");
+            Assert.Equal(StatementType.EXEC, exec.GetStatementType());
+            Assert.True(exec.IsStoredProcedure());
+            Assert.Equal("AddList", exec.GetExec().GetTableName());
+            SqlGeneralColumn first = Assert.IsType<SqlGeneralColumn>(exec.GetExec().GetColumns().Get(0));
+            Assert.Equal("@Name", first.GetColumnName());
+            Assert.Equal("Projects", first.EvaluateValue().GetValueAsString());
+            Assert.Equal("EXEC [AddList] @Name = 'Projects', @Template = 100", exec.GetStatement().ToString());
+
+            Assert.Equal("@2", ParseOk("EXECUTE CheckIn 'a', @b").GetExec().GetColumns().Get(1).GetColumnName());
+            SqlParser call = ParseOk("{call GetUser(?, 'x')}");
+            Assert.Equal(StatementType.CALL, call.GetStatementType());
+            Assert.Null(call.GetExec());
+            Assert.Equal("GetUser", call.GetCallable().GetSPName());
+        }
+
+        [Fact]
+        public void TableStatements()
+        {
+            SqlCreateTableStatement create = ParseOk("CREATE TABLE IF NOT EXISTS t (id int PRIMARY KEY, name varchar(255) NOT NULL)").GetCreateTable();
+            Assert.True(create.GetCreateIfNotExists());
+            Assert.True(create.GetColumnDefinitions().Get(0).IsKey);
+            Assert.Equal("255", create.GetColumnDefinitions().Get(1).ColumnSize);
+            Assert.Equal("CREATE TABLE IF NOT EXISTS [t] ([id] int PRIMARY KEY, [name] varchar(255) NOT NULL)", create.ToString());
+            Assert.True(ParseOk("DROP TABLE IF EXISTS t").GetDrop().GetDropIfExist());
+            SqlAlterTableStatement alter = ParseOk("ALTER TABLE t DROP COLUMN (a, b)").GetAlterTable();
+            Assert.Equal(SqlAlterOptions.DROP_COLUMN, alter.GetAlterOption());
+            Assert.Equal(2, alter.GetColumnDefinitions().Size());
+        }
+
+        [Theory]
+        [InlineData("SELEC * FROM t")]
+        [InlineData("SELECT * FROM t WHERE")]
+        [InlineData("SELECT * FROM t WHERE a = 'open")]
+        [InlineData("SELECT a b c FROM t")]
+        [InlineData("INSERT INTO t (a, b) VALUES (1)")]
+        [InlineData("SELECT * FROM a JOIN b")]
+        [InlineData("")]
+        public void SyntaxErrorsAreKeptNotThrown(string sql)
+        {
+            SqlParser parser = SqlParser.Parse(sql);
+            SqlParseException error = Assert.IsType<SqlParseException>(parser.failedParseException);
+            Assert.StartsWith("Malformed SQL Statement:", error.Message);
+            Assert.Equal(StatementType.UNPARSED, parser.GetStatementType());
+            Assert.Null(parser.GetSelect());
+            Assert.Equal(sql, parser.GetOriginal());
+        }
+    }
+}
