@@ -1,0 +1,77 @@
+using System;
+using System.Collections.Generic;
+using ceo190K;
+using EvdeFen.Sql;
+using Xunit;
+
+namespace Exchange.Tests {
+	/// <summary>
+	/// The SELECT procedure (gIC) over a local EWS endpoint: the WHERE becomes a FindItem
+	/// restriction, the found items are read with GetItem and come back as rows.
+	/// </summary>
+	public class SelectTests {
+		private const string Envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>{0}</s:Body></s:Envelope>";
+		private const string Messages = " xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"";
+
+		private static string FindItem() {
+			return string.Format(Envelope, "<m:FindItemResponse" + Messages + "><m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode>" +
+				"<m:RootFolder TotalItemsInView=\"1\" IncludesLastItemInRange=\"true\" IndexedPagingOffset=\"1\"><t:Items>" +
+				"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>" +
+				"</t:Items></m:RootFolder></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse>");
+		}
+
+		private static string GetItem() {
+			return string.Format(Envelope, "<m:GetItemResponse" + Messages + "><m:ResponseMessages><m:GetItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode><m:Items>" +
+				"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:Body BodyType=\"Text\">Go live</t:Body>" +
+				"<t:Start>2024-03-01T09:00:00Z</t:Start><t:End>2024-03-01T10:00:00Z</t:End><t:Location>Room 1</t:Location>" +
+				"<t:IsAllDayEvent>false</t:IsAllDayEvent><t:IsMeeting>true</t:IsMeeting><t:IsCancelled>false</t:IsCancelled>" +
+				"<t:CalendarItemType>Single</t:CalendarItemType><t:LegacyFreeBusyStatus>Busy</t:LegacyFreeBusyStatus>" +
+				"<t:Organizer><t:Mailbox><t:Name>Ann</t:Name><t:EmailAddress>ann@example.test</t:EmailAddress></t:Mailbox></t:Organizer>" +
+				"<t:DeletedOccurrences><t:DeletedOccurrence><t:Start>2024-03-08T09:00:00Z</t:Start></t:DeletedOccurrence></t:DeletedOccurrences>" +
+				"</t:CalendarItem></m:Items></m:GetItemResponseMessage></m:ResponseMessages></m:GetItemResponse>");
+		}
+
+		private static IrX[] Select(LocalEws ews, string sql, List<string> requests) {
+			Nb connection = new Nb();
+			connection.SetConnectionProperty("server", ews.Url);
+			connection.SetConnectionProperty("pagesize", "1000");
+			IrX input = new IrX();
+			input.yh("server", ews.Url);
+			input.yh("authscheme", "NONE");
+			input.yh("platform", "Exchange2013");
+			IKd context = new IKd(input);
+			context.Put("connection", connection);
+			context.Put("query", SqlParser.Parse(sql));
+			new gIC().R(context);
+			return context.Published();
+		}
+
+		[Fact]
+		public void WhereBecomesTheFindItemRestrictionAndGetItemGivesTheRows() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return request.Contains("<m:FindItem") ? FindItem() : GetItem();
+			})) {
+				IrX[] rows = Select(ews, "SELECT * FROM [Calendar] WHERE Subject = 'Launch'", requests);
+
+				Assert.Equal(2, requests.Count);
+				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" /><t:FieldURIOrConstant><t:Constant Value=\"Launch\" /></t:FieldURIOrConstant></t:IsEqualTo></m:Restriction>", requests[0]);
+				Assert.Contains("<t:DistinguishedFolderId Id=\"calendar\"/>", requests[0]);
+				Assert.Contains("<m:GetItem>", requests[1]);
+				Assert.Contains("Id=\"AAA2\"", requests[1]);
+
+				IrX row = Assert.Single(rows);
+				Assert.Equal("AAA2", row.nX("ItemId"));
+				Assert.Equal("Launch", row.nX("Subject"));
+				Assert.Equal("Go live", row.nX("Body"));
+				Assert.Equal("2024-03-01T09:00:00Z", row.nX("Start"));
+				Assert.Equal("Room 1", row.nX("Location"));
+				Assert.Equal("true", row.nX("IsMeeting"));
+				Assert.Equal("Single", row.nX("CalendarItemType"));
+				Assert.Equal("ann@example.test", row.nX("OrganizerEmailAddress"));
+				Assert.Contains("<t:DeletedOccurrence>", row.nX("DeletedOccurrences_Aggregate"));
+			}
+		}
+	}
+}
