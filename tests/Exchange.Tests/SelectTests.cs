@@ -32,6 +32,11 @@ namespace Exchange.Tests {
 		}
 
 		private static IrX[] Select(LocalEws ews, string sql, List<string> requests) {
+			return Run(new gIC(), ews, sql, null);
+		}
+
+		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
+		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId) {
 			Nb connection = new Nb();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
@@ -39,11 +44,70 @@ namespace Exchange.Tests {
 			input.yh("server", ews.Url);
 			input.yh("authscheme", "NONE");
 			input.yh("platform", "Exchange2013");
+			if (itemId != null) {
+				input.yh("ItemId", itemId);
+			}
 			IKd context = new IKd(input);
 			context.Put("connection", connection);
 			context.Put("query", SqlParser.Parse(sql));
-			new gIC().R(context);
+			procedure.R(context);
 			return context.Published();
+		}
+
+		private static string Reply(string operation, string items) {
+			return string.Format(Envelope, "<m:" + operation + "Response" + Messages + "><m:ResponseMessages><m:" + operation + "ResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode>" + items + "</m:" + operation + "ResponseMessage></m:ResponseMessages></m:" + operation + "Response>");
+		}
+
+		[Fact]
+		public void UpdateReadsTheChangeKeyAndSendsUpdateItem() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return request.Contains("<m:GetItem") ? GetItem() : Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
+			})) {
+				IrX[] rows = Run(new gIH(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
+
+				Assert.Equal(2, requests.Count);
+				Assert.Contains("<m:UpdateItem", requests[1]);
+				Assert.Contains("<t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/>", requests[1]);
+				Assert.Contains("FieldURI=\"item:Subject\"", requests[1]);
+				Assert.Contains("<t:Subject>Moved</t:Subject>", requests[1]);
+				Assert.Equal("1", rows[0].nX("@affectedrows"));
+			}
+		}
+
+		[Fact]
+		public void InsertSendsCreateItemAndReturnsTheNewId() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return Reply("CreateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"NEW1\" ChangeKey=\"CK9\"/></t:CalendarItem></m:Items>");
+			})) {
+				IrX[] rows = Run(new gIs(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
+
+				Assert.Contains("<CreateItem", requests[0]);
+				Assert.Contains("<t:CalendarItem><t:Subject>Review</t:Subject><t:Location>Room 2</t:Location></t:CalendarItem>", requests[0]);
+				Assert.Equal("NEW1", rows[0].nX("ItemId"));
+				Assert.Equal("1", rows[0].nX("@affectedrows"));
+			}
+		}
+
+		[Fact]
+		public void DeleteFindsTheItemsOfTheWhereAndDeletesEach() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				if (request.Contains("<m:FindItem")) return FindItem();
+				if (request.Contains("<m:GetItem")) return GetItem();
+				return Reply("DeleteItem", "");
+			})) {
+				IrX[] rows = Run(new gIW(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
+
+				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" />", requests[0]);
+				Assert.Contains("<m:DeleteItem", requests[requests.Count - 1]);
+				Assert.Contains("<t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\" />", requests[requests.Count - 1]);
+				Assert.Equal("1", rows[0].nX("@affectedrows"));
+			}
 		}
 
 		[Fact]
