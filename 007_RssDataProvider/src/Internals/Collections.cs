@@ -15,6 +15,12 @@ internal class ItemList<T> : List<T>
     public T M(int i) => this[i];
     public T Lookup(int i) => this[i];
     public T k(int i) => this[i];
+    public int k() => Count;
+    public T Od(int i) => this[i];
+    public T Get(int i) => this[i];
+    public void Set(int i, T item) => this[i] = item;
+    /// <summary>The items as an array (of the element type given).</summary>
+    public T[] u(Type elementType) => ToArray();
     public void o(int i) => RemoveAt(i);
     public void G(int i) => RemoveAt(i);
     public void s(T item, int i) => Insert(i, item);

@@ -57,6 +57,7 @@ namespace RssDataProvider
 
         // --- formatting ---
         public static string Xe(int i) => i.ToString(CultureInfo.InvariantCulture);
+        public static string FromInt(int i) => Xe(i);
         public static string Xm(bool b) => b ? "true" : "false";
         /// <summary>A number as text, without a trailing ".0".</summary>
         public static string XA(double d) => d.ToString("R", CultureInfo.InvariantCulture);
