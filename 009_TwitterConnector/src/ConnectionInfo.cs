@@ -82,9 +82,10 @@ namespace Twitter.Connector
             return parameters.ToArray();
         }
 
+        /// <summary>The provider's options, as TwitterProviderSetup configures them.</summary>
         public object GetDbOption(DbOptions option)
         {
-            return null;
+            return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option);
         }
 
         public void RegisterFunction(IFunction function)
