@@ -18,11 +18,11 @@ namespace MySQL.Tests
             return string.IsNullOrEmpty(value) ? defaultValue : value;
         }
 
-        private static readonly string Host = "127.0.0.1";
-        private static readonly int Port = int.Parse(Setting("MYSQL_TEST_PORT", "3306"));
-        private static readonly string User = Setting("MYSQL_TEST_USER", "dp");
-        private static readonly string Password = Setting("MYSQL_TEST_PASSWORD", "dp-pass");
-        private static readonly string Database = Setting("MYSQL_TEST_DATABASE", "dp_test");
+        internal static readonly string Host = "127.0.0.1";
+        internal static readonly int Port = int.Parse(Setting("MYSQL_TEST_PORT", "3306"));
+        internal static readonly string User = Setting("MYSQL_TEST_USER", "dp");
+        internal static readonly string Password = Setting("MYSQL_TEST_PASSWORD", "dp-pass");
+        internal static readonly string Database = Setting("MYSQL_TEST_DATABASE", "dp_test");
 
         /// <summary>A connection handle with settings only; these tests open no data-access chain.</summary>
         private sealed class SettingsHandle : DataConnectionHandle

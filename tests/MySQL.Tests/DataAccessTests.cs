@@ -1,0 +1,81 @@
+using System;
+using System.Data;
+using System.Linq;
+using System.Data.CData.MySQL;
+using EvdeFen.Sql;
+using SshTransport;
+using Xunit;
+
+namespace MySQL.Tests
+{
+    /// <summary>
+    /// Runs the connection handle of MySQLConnection (its data-access chain and the data reader)
+    /// on the local MariaDB server, past the licence check that MySQLConnection.Open makes.
+    /// </summary>
+    public class DataAccessTests : IDisposable
+    {
+        private readonly ProviderDataConnection handle;
+        private readonly string table = "d_" + Guid.NewGuid().ToString("N").Substring(0, 8);
+
+        public DataAccessTests()
+        {
+            // The settings MySQLConnection hands its handle for the add-in's connection string.
+            MySQLConnectionStringBuilder settings = new MySQLConnectionStringBuilder("Server=127.0.0.1;Database=" + MariaDbTests.Database + ";User=" + MariaDbTests.User + ";Password=" + MariaDbTests.Password + ";Port=" + MariaDbTests.Port);
+            ConnectionProperties properties = new ConnectionProperties();
+            properties.Set("Server", settings.Server);
+            properties.Set("Database", settings.Database);
+            properties.Set("User", settings.User);
+            properties.Set("Password", settings.Password);
+            properties.Set("Port", settings.Port);
+            handle = new ProviderDataConnection("tests");
+            handle.SetParameters(properties);
+            handle.Open();
+            Run("CREATE TABLE " + table + " (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50))");
+        }
+
+        public void Dispose()
+        {
+            Run("DROP TABLE " + table);
+            handle.Close();
+        }
+
+        private IResultSet Run(string sql, params object[] nameValues)
+        {
+            QueryParameterCollection parameters = new QueryParameterCollection();
+            for (int i = 0; i < nameValues.Length; i += 2)
+            {
+                parameters.Add(new QueryParameter((string)nameValues[i], (int)DbType.String, 0, nameValues[i + 1]));
+            }
+            return handle.ExecuteQuery(1, sql, parameters, 0);
+        }
+
+        [Fact]
+        public void TheAddInsTableListFillsADataTable()
+        {
+            Run("INSERT INTO " + table + " (name) VALUES ('x')");
+
+            DataTable tables = new DataTable();
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA=@schema ", "@schema", MariaDbTests.Database), null, CommandBehavior.Default))
+            {
+                tables.Load(reader);
+            }
+
+            Assert.Contains(tables.Rows.Cast<DataRow>(), row => table.Equals(row["TABLE_NAME"]) && "BASE TABLE".Equals(row["TABLE_TYPE"]));
+        }
+
+        [Fact]
+        public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
+        {
+            Assert.Equal(2, Run("INSERT INTO " + table + " (name) VALUES (@a), (@b)", "a", "first", "b", "second").GetRowsAffected());
+            Assert.Equal(1, Run("DELETE FROM " + table + " WHERE name = @a", "a", "second").GetRowsAffected());
+
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT id, name FROM " + table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal(typeof(int), reader.GetFieldType(0));
+                Assert.Equal("first", reader["name"]);
+                Assert.False(reader.Read());
+            }
+        }
+    }
+}
