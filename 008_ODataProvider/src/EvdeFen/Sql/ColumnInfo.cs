@@ -5,7 +5,7 @@ using SharePointProvider;
 namespace EvdeFen.Sql {
 
   /// <include file='csdocs/columninfo.xml' path='docs/class[@name="ColumnInfo"]/*' />
-  public sealed class ColumnInfo {
+  public partial class ColumnInfo {
 
   #region Column Datatypes
     /// <include file='csdocs/columninfo.xml' path='docs/const[@name="DATA_TYPE_NOT_SPECIFIED"]/*' />

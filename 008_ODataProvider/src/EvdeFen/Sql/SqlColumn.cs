@@ -12,7 +12,7 @@ namespace EvdeFen.Sql
         protected string alias;
         protected SqlTable table;
         protected SqlExpression valueExpr;
-        protected ColumnInfo metadata;
+        protected SqlColumnMeta metadata;
 
         protected SqlColumn(SqlTable table, string columnName, string alias, SqlExpression valueExpr)
         {
@@ -92,12 +92,12 @@ namespace EvdeFen.Sql
             return SqlValueExpression.IsParameter(valueExpr);
         }
 
-        public ColumnInfo GetMetadata()
+        public SqlColumnMeta GetMetadata()
         {
             return metadata;
         }
 
-        public void SetMetadata(ColumnInfo metadata)
+        public void SetMetadata(SqlColumnMeta metadata)
         {
             this.metadata = metadata;
         }

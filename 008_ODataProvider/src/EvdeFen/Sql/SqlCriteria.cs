@@ -13,7 +13,7 @@ namespace EvdeFen.Sql
         private ComparisonType _operator;
         private SqlExpression _right;
         private string _customOp;
-        private string _escape;
+        private SqlExpression _escape;
 
         public SqlCriteria(SqlExpression left, ComparisonType op, SqlExpression right)
         {
@@ -22,7 +22,7 @@ namespace EvdeFen.Sql
             _right = right;
         }
 
-        public SqlCriteria(SqlExpression left, ComparisonType op, SqlExpression right, string escape) : this(left, op, right)
+        public SqlCriteria(SqlExpression left, ComparisonType op, SqlExpression right, SqlExpression escape) : this(left, op, right)
         {
             _escape = escape;
         }
@@ -63,7 +63,7 @@ namespace EvdeFen.Sql
         }
 
         /// <summary>The escape character of LIKE, or null.</summary>
-        public string GetEscape()
+        public SqlExpression GetEscape()
         {
             return _escape;
         }
@@ -160,7 +160,7 @@ namespace EvdeFen.Sql
             bool result;
             if (_operator == ComparisonType.LIKE)
             {
-                result = SqlValueComparer.Like(left.GetValueAsString(), right.GetValueAsString(), _escape);
+                result = SqlValueComparer.Like(left.GetValueAsString(), right.GetValueAsString(), _escape == null ? null : _escape.Evaluate().GetValueAsString());
             }
             else
             {
@@ -206,6 +206,7 @@ namespace EvdeFen.Sql
             SqlCriteria copy = (SqlCriteria)MemberwiseClone();
             copy._left = _left == null ? null : (SqlExpression)_left.Clone();
             copy._right = _right == null ? null : (SqlExpression)_right.Clone();
+            copy._escape = _escape == null ? null : (SqlExpression)_escape.Clone();
             return copy;
         }
     }

@@ -8,7 +8,7 @@ namespace EvdeFen.Sql
     {
         private SqlCollection<SqlExpression> _parameters;
         private bool _distinct;
-        private SqlExpression _overClause;
+        private SqlOverClause _overClause;
 
         public SqlFormulaColumn(string name, SqlCollection<SqlExpression> parameters) : this(name, null, parameters)
         {
@@ -35,12 +35,12 @@ namespace EvdeFen.Sql
         }
 
         /// <summary>The OVER (...) clause of a window function, or null.</summary>
-        public SqlExpression GetOverClause()
+        public SqlOverClause GetOverClause()
         {
             return _overClause;
         }
 
-        public void SetOverClause(SqlExpression overClause)
+        public void SetOverClause(SqlOverClause overClause)
         {
             _overClause = overClause;
         }
@@ -49,6 +49,7 @@ namespace EvdeFen.Sql
         {
             SqlFormulaColumn copy = (SqlFormulaColumn)base.Clone();
             copy._parameters = (SqlCollection<SqlExpression>)_parameters.Clone();
+            copy._overClause = _overClause == null ? null : (SqlOverClause)_overClause.Clone();
             return copy;
         }
     }

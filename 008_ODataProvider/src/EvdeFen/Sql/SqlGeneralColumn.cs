@@ -23,6 +23,15 @@ namespace EvdeFen.Sql
         {
         }
 
+        public SqlGeneralColumn(SqlTable table, string columnName, string alias) : base(table, columnName, alias, null)
+        {
+        }
+
+        /// <summary>alias counts only when hasAlias is true.</summary>
+        public SqlGeneralColumn(SqlTable table, string columnName, string alias, SqlExpression valueExpr, bool hasAlias) : base(table, columnName, hasAlias ? alias : null, valueExpr)
+        {
+        }
+
         public SqlGeneralColumn(SqlTable table, string columnName, string alias, SqlExpression valueExpr) : base(table, columnName, alias, valueExpr)
         {
         }

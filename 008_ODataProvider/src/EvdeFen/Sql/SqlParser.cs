@@ -80,6 +80,14 @@ namespace EvdeFen.Sql
                 return StatementType.DROP;
             if (statement is SqlAlterTableStatement)
                 return StatementType.ALTERTABLE;
+            if (statement is SqlReplicateStatement)
+                return StatementType.REPLICATE;
+            if (statement is SqlGetDeletedStatement)
+                return StatementType.GETDELETED;
+            if (statement is SqlCacheStatement)
+                return StatementType.CACHE;
+            if (statement is SqlSelectIntoStatement)
+                return StatementType.SELECTINTO;
             return StatementType.UNKNOWN;
         }
 
@@ -140,6 +148,26 @@ namespace EvdeFen.Sql
         public bool IsStoredProcedure()
         {
             return _statement is SqlExecStatement;
+        }
+
+        public SqlReplicateStatement GetReplicate()
+        {
+            return _statement as SqlReplicateStatement;
+        }
+
+        public SqlGetDeletedStatement GetGetDeleted()
+        {
+            return _statement as SqlGetDeletedStatement;
+        }
+
+        public SqlCacheStatement GetCache()
+        {
+            return _statement as SqlCacheStatement;
+        }
+
+        public SqlSelectIntoStatement GetSelectInto()
+        {
+            return _statement as SqlSelectIntoStatement;
         }
 
         public SqlCreateTableStatement GetCreateTable()

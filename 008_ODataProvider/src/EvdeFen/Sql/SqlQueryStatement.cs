@@ -38,6 +38,12 @@ namespace EvdeFen.Sql
             this.groupBy = groupBy;
         }
 
+        /// <summary>Sets GROUP BY; withRollup is kept for callers that give it and not written.</summary>
+        public void SetGroupByClause(SqlCollection<SqlExpression> groupBy, bool withRollup)
+        {
+            this.groupBy = groupBy;
+        }
+
         public SqlConditionNode GetHavingClause()
         {
             return havingClause;

@@ -89,8 +89,42 @@ namespace EvdeFen.Sql
                 WriteCreate(sb, (SqlCreateTableStatement)statement);
             else if (statement is SqlAlterTableStatement)
                 WriteAlter(sb, (SqlAlterTableStatement)statement);
+            else if (statement is SqlReplicateStatement)
+            {
+                sb.Append("REPLICATE ");
+                WriteTableName(sb, statement.GetTable());
+                sb.Append(' ');
+                WriteQuery(sb, ((SqlReplicateStatement)statement).GetSelect());
+            }
+            else if (statement is SqlGetDeletedStatement)
+            {
+                sb.Append("GETDELETED FROM ");
+                WriteTablePrimary(sb, statement.GetTable());
+                if (statement.GetCriteria() != null)
+                {
+                    sb.Append(" WHERE ");
+                    WriteExpr(sb, statement.GetCriteria());
+                }
+            }
+            else if (statement is SqlSelectIntoStatement)
+            {
+                string query = BuildQuery(((SqlSelectIntoStatement)statement).GetSelectStatement());
+                int from = query.IndexOf(" FROM ", StringComparison.Ordinal);
+                StringBuilder into = new StringBuilder(" INTO ");
+                WriteTableName(into, ((SqlSelectIntoStatement)statement).GetSelectIntoTable());
+                sb.Append(from < 0 ? query + into : query.Insert(from, into.ToString()));
+            }
+            else if (statement is SqlPassThroughStatement)
+                sb.Append(((SqlPassThroughStatement)statement).GetText());
             else
                 throw new NotSupportedException("The statement " + statement.GetType().Name + " can't be rebuilt.");
+        }
+
+        private string BuildQuery(SqlQueryStatement query)
+        {
+            StringBuilder sb = new StringBuilder();
+            WriteQuery(sb, query);
+            return sb.ToString();
         }
 
         private void WriteQuery(StringBuilder sb, SqlQueryStatement query)
@@ -156,23 +190,55 @@ namespace EvdeFen.Sql
             WriteOrderAndLimit(sb, query);
         }
 
+        private void WriteOver(StringBuilder sb, SqlOverClause over)
+        {
+            sb.Append(" OVER (");
+            string space = "";
+            if (over.GetPartitionClause() != null && over.GetPartitionClause().Size() > 0)
+            {
+                sb.Append("PARTITION BY ");
+                for (int i = 0; i < over.GetPartitionClause().Size(); i++)
+                {
+                    if (i > 0)
+                        sb.Append(", ");
+                    WriteExpr(sb, over.GetPartitionClause().Get(i));
+                }
+                space = " ";
+            }
+            if (over.GetOrderClause() != null && over.GetOrderClause().Size() > 0)
+            {
+                sb.Append(space);
+                WriteOrderSpecs(sb, over.GetOrderClause());
+                space = " ";
+            }
+            if (over.GetFrameClause() != null)
+                sb.Append(space).Append(over.GetFrameClause());
+            sb.Append(')');
+        }
+
+        private void WriteOrderSpecs(StringBuilder sb, SqlCollection<SqlOrderSpec> orderBy)
+        {
+            sb.Append("ORDER BY ");
+            for (int i = 0; i < orderBy.Size(); i++)
+            {
+                SqlOrderSpec spec = orderBy.Get(i);
+                if (i > 0)
+                    sb.Append(", ");
+                WriteExpr(sb, spec.GetExpr());
+                if (spec.GetOrder() == SortOrder.Desc)
+                    sb.Append(" DESC");
+                if (spec.HasNulls())
+                    sb.Append(spec.IsNullsFirst() ? " NULLS FIRST" : " NULLS LAST");
+            }
+        }
+
         private void WriteOrderAndLimit(StringBuilder sb, SqlQueryStatement query)
         {
             SqlCollection<SqlOrderSpec> orderBy = query.GetOrderBy();
             if (orderBy != null && orderBy.Size() > 0)
             {
-                sb.Append(" ORDER BY ");
-                for (int i = 0; i < orderBy.Size(); i++)
-                {
-                    SqlOrderSpec spec = orderBy.Get(i);
-                    if (i > 0)
-                        sb.Append(", ");
-                    WriteExpr(sb, spec.GetExpr());
-                    if (spec.GetOrder() == SortOrder.Desc)
-                        sb.Append(" DESC");
-                    if (spec.HasNulls())
-                        sb.Append(spec.IsNullsFirst() ? " NULLS FIRST" : " NULLS LAST");
-                }
+                sb.Append(' ');
+                WriteOrderSpecs(sb, orderBy);
             }
             if (_options.GetUseLimit() && query.GetLimitExpr() != null)
             {
@@ -558,11 +624,7 @@ namespace EvdeFen.Sql
                 }
                 sb.Append(')');
                 if (formula.GetOverClause() != null)
-                {
-                    sb.Append(" OVER (");
-                    WriteExpr(sb, formula.GetOverClause());
-                    sb.Append(')');
-                }
+                    WriteOver(sb, formula.GetOverClause());
             }
             else if (expr is SqlConstantColumn || expr is SqlOperationColumn)
             {
@@ -614,7 +676,10 @@ namespace EvdeFen.Sql
                 sb.Append(' ').Append(criteria.GetOperatorAsString()).Append(' ');
                 WriteExpr(sb, criteria.GetRight());
                 if (criteria.GetEscape() != null)
-                    sb.Append(" ESCAPE '").Append(criteria.GetEscape().Replace("'", "''")).Append('\'');
+                {
+                    sb.Append(" ESCAPE ");
+                    WriteExpr(sb, criteria.GetEscape());
+                }
             }
             else if (expr is SqlCondition)
             {

@@ -22,6 +22,7 @@ namespace EvdeFen.Sql
         private readonly SqlTokenizer _tok;
         private readonly IDialect _dialect;
         private readonly SqlCollection<SqlValueExpression> _parameters = new SqlCollection<SqlValueExpression>();
+        private SqlTable _selectInto;
 
         public SqlStatementReader(SqlTokenizer tokenizer, IDialect dialect)
         {
@@ -67,7 +68,11 @@ namespace EvdeFen.Sql
             if (first.Equals("SELECT") || first.Equals("("))
             {
                 type = StatementType.SELECT;
-                return ReadQuery();
+                SqlQueryStatement query = ReadQuery();
+                if (_selectInto == null)
+                    return query;
+                type = StatementType.SELECTINTO;
+                return new SqlSelectIntoStatement(_dialect, query, _selectInto);
             }
             if (first.Equals("INSERT") || first.Equals("UPSERT"))
             {
@@ -103,6 +108,21 @@ namespace EvdeFen.Sql
             {
                 type = StatementType.DROP;
                 return ReadDrop();
+            }
+            if (first.Equals("REPLICATE"))
+            {
+                type = StatementType.REPLICATE;
+                return ReadReplicate();
+            }
+            if (first.Equals("GETDELETED"))
+            {
+                type = StatementType.GETDELETED;
+                return ReadGetDeleted();
+            }
+            if (first.Equals("CACHE"))
+            {
+                type = StatementType.CACHE;
+                return ReadCache();
             }
             if (first.Equals("ALTER"))
             {
@@ -157,6 +177,11 @@ namespace EvdeFen.Sql
                 columns.Add(ReadSelectItem());
             } while (_tok.Accept(","));
             select.SetColumns(columns);
+            if (_tok.Accept("INTO"))
+            {
+                string[] into = ReadQualifiedName();
+                _selectInto = new SqlTable(into[0], into[1], into[2]);
+            }
             if (_tok.Accept("FROM"))
                 select.SetTable(ReadTableList());
             if (_tok.Accept("WHERE"))
@@ -179,30 +204,39 @@ namespace EvdeFen.Sql
         private void ReadOrderAndLimit(SqlQueryStatement query)
         {
             if (_tok.Accept("ORDER"))
+                query.SetOrderBy(ReadOrderSpecs());
+            ReadLimit(query);
+        }
+
+        /// <summary>BY expr [ASC | DESC] [NULLS FIRST | LAST], ... (ORDER already read).</summary>
+        private SqlCollection<SqlOrderSpec> ReadOrderSpecs()
+        {
+            _tok.Expect("BY");
+            SqlCollection<SqlOrderSpec> orderBy = new SqlCollection<SqlOrderSpec>();
+            do
             {
-                _tok.Expect("BY");
-                SqlCollection<SqlOrderSpec> orderBy = new SqlCollection<SqlOrderSpec>();
-                do
+                SqlExpression expr = ReadExpression();
+                SortOrder order = SortOrder.Asc;
+                if (_tok.Accept("DESC"))
+                    order = SortOrder.Desc;
+                else
+                    _tok.Accept("ASC");
+                bool hasNulls = false, nullsFirst = false;
+                if (_tok.Accept("NULLS"))
                 {
-                    SqlExpression expr = ReadExpression();
-                    SortOrder order = SortOrder.Asc;
-                    if (_tok.Accept("DESC"))
-                        order = SortOrder.Desc;
+                    hasNulls = true;
+                    if (_tok.Accept("FIRST"))
+                        nullsFirst = true;
                     else
-                        _tok.Accept("ASC");
-                    bool hasNulls = false, nullsFirst = false;
-                    if (_tok.Accept("NULLS"))
-                    {
-                        hasNulls = true;
-                        if (_tok.Accept("FIRST"))
-                            nullsFirst = true;
-                        else
-                            _tok.Expect("LAST");
-                    }
-                    orderBy.Add(new SqlOrderSpec(expr, order, nullsFirst, hasNulls));
-                } while (_tok.Accept(","));
-                query.SetOrderBy(orderBy);
-            }
+                        _tok.Expect("LAST");
+                }
+                orderBy.Add(new SqlOrderSpec(expr, order, nullsFirst, hasNulls));
+            } while (_tok.Accept(","));
+            return orderBy;
+        }
+
+        private void ReadLimit(SqlQueryStatement query)
+        {
             if (_tok.Accept("LIMIT"))
             {
                 SqlExpression first = ReadPrimaryValue();
@@ -493,14 +527,9 @@ namespace EvdeFen.Sql
             if (_tok.Accept("LIKE"))
             {
                 SqlExpression pattern = ReadAdditive();
-                string escape = null;
+                SqlExpression escape = null;
                 if (_tok.Accept("ESCAPE"))
-                {
-                    SqlToken e = _tok.NextToken();
-                    if (e.Kind != TokenKind.Str)
-                        throw _tok.Error("Expected the escape character in quotes.");
-                    escape = e.Value;
-                }
+                    escape = ReadPrimary();
                 SqlCriteria like = new SqlCriteria(left, ComparisonType.LIKE, pattern, escape);
                 return not ? (SqlExpression)new SqlConditionNot(like) : like;
             }
@@ -754,7 +783,45 @@ namespace EvdeFen.Sql
             }
             SqlFormulaColumn function = new SqlFormulaColumn(name.ToUpperInvariant(), parameters);
             function.SetDistinct(distinct);
+            if (_tok.LookaheadToken2().Equals("OVER"))
+            {
+                _tok.NextToken();
+                function.SetOverClause(ReadOver());
+            }
             return function;
+        }
+
+        /// <summary>(PARTITION BY exprs ORDER BY specs ROWS | RANGE frame), OVER already read.</summary>
+        private SqlOverClause ReadOver()
+        {
+            _tok.Expect("(");
+            SqlCollection<SqlExpression> partition = new SqlCollection<SqlExpression>();
+            SqlCollection<SqlOrderSpec> order = new SqlCollection<SqlOrderSpec>();
+            string frame = null;
+            if (_tok.Accept("PARTITION"))
+            {
+                _tok.Expect("BY");
+                do
+                {
+                    partition.Add(ReadExpression());
+                } while (_tok.Accept(","));
+            }
+            if (_tok.Accept("ORDER"))
+                order = ReadOrderSpecs();
+            SqlToken kind = _tok.LookaheadToken2();
+            if (kind.Equals("ROWS") || kind.Equals("RANGE"))
+            {
+                int[] start = _tok.Save();
+                int depth = 0;
+                while (!_tok.EOF() && (depth > 0 || !_tok.LookaheadToken2().Equals(")")))
+                {
+                    SqlToken t = _tok.NextToken();
+                    depth += t.Equals("(") ? 1 : t.Equals(")") ? -1 : 0;
+                }
+                frame = _tok.GetText().Substring(start[0], _tok.CurrentPosition() - start[0]).Trim();
+            }
+            _tok.Expect(")");
+            return new SqlOverClause(partition, order, frame);
         }
 
         // ---- data changes ----
@@ -905,6 +972,89 @@ namespace EvdeFen.Sql
             if (escaped && _tok.NextToken().Kind != TokenKind.ESCTerminator)
                 throw _tok.Error("Expected }.");
             return call;
+        }
+
+        // ---- replication and caching ----
+
+        private SqlStatement ReadReplicate()
+        {
+            _tok.Expect("REPLICATE");
+            SqlReplicateStatement replicate = new SqlReplicateStatement(_dialect);
+            string[] name = ReadQualifiedName();
+            replicate.SetTable(new SqlTable(name[0], name[1], name[2]));
+            if (_tok.LookaheadToken2().Equals("SELECT") || _tok.LookaheadToken2().Equals("("))
+            {
+                replicate.SetSelect(ReadQuery());
+            }
+            else
+            {
+                SqlSelectStatement select = new SqlSelectStatement(_dialect);
+                select.GetColumns().Add(new SqlWildcardColumn());
+                select.SetTable(new SqlTable(name[0], name[1], name[2]));
+                replicate.SetSelect(select);
+            }
+            return replicate;
+        }
+
+        private SqlStatement ReadGetDeleted()
+        {
+            _tok.Expect("GETDELETED");
+            _tok.Expect("FROM");
+            SqlGetDeletedStatement deleted = new SqlGetDeletedStatement(_dialect);
+            string[] name = ReadQualifiedName();
+            deleted.SetTable(new SqlTable(name[0], name[1], name[2], ReadAlias()));
+            if (_tok.Accept("WHERE"))
+                deleted.SetCriteria(ReadCondition());
+            return deleted;
+        }
+
+        private SqlStatement ReadCache()
+        {
+            _tok.Expect("CACHE");
+            SqlCacheStatement cache = new SqlCacheStatement(_dialect);
+            SqlToken next = _tok.LookaheadToken2();
+            if (next.Equals("OPEN") || next.Equals("COMMIT") || next.Equals("ROLLBACK"))
+            {
+                _tok.NextToken();
+                _tok.Expect("TRANSACTION");
+                cache.SetTransaction(next.Value.ToUpperInvariant());
+                cache.SetTransactionId(ReadName());
+                return cache;
+            }
+            if (_tok.Accept("RENAME"))
+            {
+                string[] from = ReadQualifiedName();
+                cache.SetTable(new SqlTable(from[0], from[1], from[2]));
+                _tok.Expect("TO");
+                cache.SetRenameTo(ReadName());
+                return cache;
+            }
+            if (!next.Equals("SELECT") && !next.Equals("GETDELETED") && !next.Equals("WITH") && !next.Equals("("))
+            {
+                string[] name = ReadQualifiedName();
+                cache.SetTable(new SqlTable(name[0], name[1], name[2]));
+            }
+            if (_tok.Accept("WITH"))
+            {
+                do
+                {
+                    string option = ReadName();
+                    if (string.Equals(option, "TRANSACTIONID", StringComparison.OrdinalIgnoreCase))
+                    {
+                        _tok.Expect("=");
+                        cache.SetTransactionId(ReadName());
+                        continue;
+                    }
+                    bool value = true;
+                    if (_tok.Accept("="))
+                        value = !_tok.NextToken().Equals("FALSE");
+                    if (!cache.SetOption(option, value))
+                        throw _tok.Error("Unknown CACHE option " + option + ".");
+                } while (_tok.Accept(","));
+            }
+            StatementType inner;
+            cache.SetCacheStatement(_tok.LookaheadToken2().Equals("GETDELETED") ? ReadGetDeleted() : ReadOne(out inner));
+            return cache;
         }
 
         // ---- tables ----
