@@ -272,22 +272,28 @@ namespace RssDataProvider
             request.Credentials = cache;
         }
 
+        /// <summary>
+        /// proxy_auto takes the system's proxy and goes before the other proxy settings; else
+        /// proxy_server (with proxy_port, proxy_user, proxy_password) is used; else none.
+        /// </summary>
         private void SetProxy()
         {
-            string server = options.Setting("proxy_server");
-            if (!StringUtil2.IsNullOrEmpty(server))
+            if (StringUtil2.ToBoolean(options.Setting("proxy_auto"), false))
             {
-                WebProxy proxy = new WebProxy(server, StringUtil2.ToInt(options.Setting("proxy_port"), 80));
-                if (!StringUtil2.IsNullOrEmpty(options.Setting("proxy_user")))
-                {
-                    proxy.Credentials = new NetworkCredential(options.Setting("proxy_user"), options.Setting("proxy_password"));
-                }
-                request.Proxy = proxy;
+                return;
             }
-            else if (!StringUtil2.ToBoolean(options.Setting("proxy_auto"), false))
+            string server = options.Setting("proxy_server");
+            if (StringUtil2.IsNullOrEmpty(server))
             {
                 request.Proxy = null;
+                return;
             }
+            WebProxy proxy = new WebProxy(server, StringUtil2.ToInt(options.Setting("proxy_port"), 80));
+            if (!StringUtil2.IsNullOrEmpty(options.Setting("proxy_user")))
+            {
+                proxy.Credentials = new NetworkCredential(options.Setting("proxy_user"), options.Setting("proxy_password"));
+            }
+            request.Proxy = proxy;
         }
 
         public void Abort() { if (request != null) request.Abort(); }
