@@ -482,4 +482,10 @@ Public Class DynamicNews
 
 #End Region
 
+    ''' <summary>
+    ''' Replaces the icon set in InitializeComponent with the product icon.
+    ''' </summary>
+    Private Sub Twitter_Load(ByVal sender As Object, ByVal e As EventArgs)
+        Icon = My.Resources.ProductIcon
+    End Sub
 End Class

@@ -516,4 +516,11 @@ Partial Public Class DynamicNewsV2
     Private Sub CheckBoxUseProxy_CheckStateChanged(sender As Object, e As EventArgs) Handles CheckBoxUseProxy.CheckStateChanged
         SetControls()
     End Sub
+
+    ''' <summary>
+    ''' Replaces the icon set in InitializeComponent with the product icon.
+    ''' </summary>
+    Private Sub Twitter_Load(ByVal sender As Object, ByVal e As EventArgs)
+        Icon = My.Resources.ProductIcon
+    End Sub
 End Class

@@ -244,7 +244,7 @@ Public Class ShapePointer
 
     Private Sub Bind()
 
-        Dim pres As Presentation = Globals.DataPoint.Application.ActivePresentation
+        Dim pres As PowerPoint.Presentation = Globals.DataPoint.Application.ActivePresentation
 
         ' Value = Nothing compares the Decimal with 0, so the slide width becomes the default only
         ' while ScaleX is still zero. This check must come before Minimum is raised to 1, because

@@ -453,6 +453,15 @@ Partial Public Class Twitter
         End If
     End Sub
 
+    ''' <summary>
+    ''' Only the text box of the chosen selection can be typed in; validity follows the choice.
+    ''' </summary>
+    Private Sub SetControls()
+        TextBoxFromUser.Enabled = RadioButtonTweetsFromUser.Checked
+        TextBoxQuestion.Enabled = RadioButtonTweetsFromSearchTerms.Checked
+        IsValid()
+    End Sub
+
     Private Sub RadioButtonAll_CheckedChanged(sender As Object, e As EventArgs) Handles RadioButtonAll.CheckedChanged
         SetControls()
     End Sub

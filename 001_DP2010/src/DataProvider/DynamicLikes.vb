@@ -87,7 +87,7 @@ Public Class DynamicLikes
     Private _Variables As System.Collections.Specialized.NameValueCollection
 #End Region
 #Region "Constructor"
-    Public Sub New(ByVal Presentation As Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
+    Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
         MyBase.New()
 
         ' The presentation's full path is one of the disk cache keys.
@@ -986,6 +986,14 @@ Public Class DynamicLikes
             End If
         End Try
     End Sub
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         ' The flag is set on every detected change and stays set until this is called, across any
         ' number of later refreshes.

@@ -919,6 +919,14 @@ Namespace DataProvider
         ''' _NewData is set only by OpenData when the data changed. It stays True until this is
         ''' called.
         ''' </summary>
+        ''' <summary>
+        ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+        ''' </summary>
+        Public Sub Dispose()
+            _AutoRefresh = False
+            If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+        End Sub
+
         Public Sub ResetNewData()
             _NewData = False
         End Sub

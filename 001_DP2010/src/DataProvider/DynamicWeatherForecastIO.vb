@@ -1650,6 +1650,14 @@ Public Class DynamicWeatherForecastIO
     ''' <summary>
     ''' Clears the flag that OpenData sets when a changed table arrives.
     ''' </summary>
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         _NewData = False
     End Sub

@@ -989,6 +989,14 @@ NoFile:
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         _NewData = False
     End Sub

@@ -1087,6 +1087,14 @@ returnSQL:
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Sub ResetNewData()
         _NewData = False
     End Sub

@@ -1565,6 +1565,14 @@ Public Class MicrosoftOutlook
     End Sub
 
     ' Resets the new data flag
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         ' The flag is set by OpenData whenever it stores changed data and stays set until this
         ' call, so several changes between polls show as one.

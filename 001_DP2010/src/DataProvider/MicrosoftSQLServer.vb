@@ -918,6 +918,14 @@ Public Class MicrosoftSQLServer
     ''' <summary>
     ''' Clears the flag set by OpenData; it is not cleared anywhere else.
     ''' </summary>
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         _NewData = False
     End Sub

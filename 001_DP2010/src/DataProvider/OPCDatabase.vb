@@ -1018,6 +1018,14 @@ Public Class OPCDatabase
 		End Try
 	End Sub
 
+	''' <summary>
+	''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+	''' </summary>
+	Public Sub Dispose()
+		_AutoRefresh = False
+		If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+	End Sub
+
 	Public Sub ResetNewData()
 		' HasNewData stays True until this is called; only OpenData sets it.
 		_NewData = False

@@ -1224,6 +1224,14 @@ Public Class oData
     End Sub
 
 
+    ''' <summary>
+    ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
+    ''' </summary>
+    Public Sub Dispose()
+        _AutoRefresh = False
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
+    End Sub
+
     Public Sub ResetNewData()
         ' _NewData is set by OpenData whenever a changed table arrives, and it stays set until
         ' this call.

@@ -2525,7 +2525,7 @@ Namespace DataServer
                         ' connection, and such slides are left untouched. Otherwise the slide's
                         ' Hidden flag is set to the negation of the returned value, so a true
                         ' result means the slide is shown.
-                        NewHide = RunTimeSlide.Item(_ID, Data)
+                        NewHide = RunTimeSlide.Visible(_ID, Data)
                         If Not NewHide Is Nothing Then
                             ' The write and its log line only happen when the state actually
                             ' changes. On every refresh this avoids a COM write to the slide and a

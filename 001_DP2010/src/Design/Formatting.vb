@@ -81,7 +81,7 @@ Public Class Formatting
 
         Public Sub New()
             Dim b1st As Boolean = True
-            For Each cli As Globalization.CultureInfo In Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.InstalledWin32Cultures)
+            For Each cli As System.Globalization.CultureInfo In System.Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.InstalledWin32Cultures)
                 ' The first culture returned is left out of the list.
                 If b1st Then
                     b1st = False
@@ -346,7 +346,7 @@ Public Class Formatting
                         End If
                         ' CreateSpecificCulture returns a writable culture, so the decimal digits
                         ' can be set without changing the current culture.
-                        Dim _ci As Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture(System.Globalization.CultureInfo.CurrentCulture.Name)
+                        Dim _ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture(System.Globalization.CultureInfo.CurrentCulture.Name)
                         ' An empty SymbolCulture uses the current culture's currency symbol.
                         If Not SymbolCulture Is Nothing AndAlso SymbolCulture <> "" Then
                             _ci = System.Globalization.CultureInfo.CreateSpecificCulture(SymbolCulture)

@@ -175,6 +175,18 @@ Namespace Design
             End Set
         End Property
 #End If
+        ''' <summary>
+        ''' The comparison codes the runtime rules test (Runtime.Rules): counted from 1 in the order
+        ''' of the list, with the empty test last, as the string codes 1 to 5 there are.
+        ''' </summary>
+        Public Enum enumRuleComparison
+            Equals = 1
+            LessThan = 2
+            GreaterThan = 3
+            LessThanOrEqualTo = 4
+            GreaterThanOrEqualTo = 5
+            IsNull = 6
+        End Enum
 
         ''' <summary>
         ''' Condition and Action are serializable too, because Rule's fields hold them.

@@ -21,7 +21,7 @@ Public Class Shape
         ' would skip the tag after each deletion.
         For c = _Shape.Tags.Count To 1 Step -1
             TagName = _Shape.Tags.Name(c)
-            If TagName.StartsWith("VALNERIO DATAPOINT ") Then
+            If TagName.StartsWith("PRESENTATIONPOINT DATAPOINT ") Then
                 _Shape.Tags.Delete(TagName)
             End If
         Next
@@ -55,40 +55,40 @@ Public Class Shape
                 TagName = _Shape.Tags.Name(i)
                 ' Each prefix ends in a space, so the whole kind word must be followed by a
                 ' setting name to match.
-                If TagName.StartsWith("VALNERIO DATAPOINT SHAPETEXT ") Then
+                If TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPETEXT ") Then
                     ShapeType = enumShapeType.Textbox
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPECLOCK ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPECLOCK ") Then
                     ShapeType = enumShapeType.Clock
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEIMAGE ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE ") Then
                     ShapeType = enumShapeType.Image
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEWEBIMAGE ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ") Then
                     ShapeType = enumShapeType.WebsiteImage
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPECHART ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPECHART ") Then
                     ShapeType = enumShapeType.Chart
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEGRAPH ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEGRAPH ") Then
                     ShapeType = enumShapeType.Graph
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPETABLE ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPETABLE ") Then
                     ShapeType = enumShapeType.Table
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEOBJECT ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEOBJECT ") Then
                     ShapeType = enumShapeType.Object
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEMETER ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEMETER ") Then
                     ShapeType = enumShapeType.Meter
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEPOINTER ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEPOINTER ") Then
                     ShapeType = enumShapeType.Pointer
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEAUDIO ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEAUDIO ") Then
                     ShapeType = enumShapeType.Audio
                     Exit Property
-                ElseIf TagName.StartsWith("VALNERIO DATAPOINT SHAPEVIDEO ") Then
+                ElseIf TagName.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ") Then
                     ShapeType = enumShapeType.Video
                     Exit Property
                 End If
@@ -97,6 +97,13 @@ Public Class Shape
         End Get
     End Property
 
+
+    ''' <summary>
+    ''' True when the shape carries the settings of one of the data element kinds.
+    ''' </summary>
+    Public Function DataPointEnabled() As Boolean
+        Return ShapeType <> enumShapeType.Nothing
+    End Function
 
     ''' <summary>
     ''' Reading Rotation is only a probe: the shape qualifies when the read does not throw, and the

@@ -571,7 +571,7 @@ Public Class Table
     ''' This replaces every format tag with the tags of RefShape, keeping the same row and column
     ''' indices with no check against this table's size. The tag cache is not updated.
     ''' </summary>
-    Public Sub CopyFormats(ByVal RefShape As Shape)
+    Public Sub CopyFormats(ByVal RefShape As PowerPoint.Shape)
         For tg As Integer = _Shape.Tags.Count To 1 Step -1
             Dim formattingSTag As String = _Shape.Tags.Name(tg)
             If formattingSTag.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPE FORMAT ") Then
@@ -591,7 +591,7 @@ Public Class Table
     ''' This replaces every rule tag with the tags of RefShape, keeping the keys unchanged. The tag
     ''' cache is not updated.
     ''' </summary>
-    Public Sub CopyRules(ByVal RefShape As Shape)
+    Public Sub CopyRules(ByVal RefShape As PowerPoint.Shape)
         For tg As Integer = _Shape.Tags.Count To 1 Step -1
             Dim cellruleSTag As String = _Shape.Tags.Name(tg)
             If cellruleSTag.StartsWith("PRESENTATIONPOINT DATAPOINT SHAPE RULE ") Then

@@ -2,7 +2,7 @@ Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 
 Namespace Design
 ''' <summary>
-''' Video settings are stored as shape tags named "VALNERIO DATAPOINT SHAPEVIDEO ...", so they are
+''' Video settings are stored as shape tags named "PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ...", so they are
 ''' saved with the presentation and any wrapper over the same shape sees them.
 ''' </summary>
 Public Class Video
@@ -76,19 +76,19 @@ Public Class Video
     ''' </summary>
     Public Property DataConnectionID() As Double
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEVIDEO DATACONNECTIONID") Is Nothing Then Return -1 Else Return ReadTag("VALNERIO DATAPOINT SHAPEVIDEO DATACONNECTIONID")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO DATACONNECTIONID") Is Nothing Then Return -1 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO DATACONNECTIONID")
         End Get
         Set(ByVal Value As Double)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO DATACONNECTIONID", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO DATACONNECTIONID", Value)
         End Set
     End Property
     Public Property Column() As String
         Get
-            Dim Result As Object = ReadTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMN")
+            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMN")
             Return Result
         End Get
         Set(ByVal Value As String)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMN", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMN", Value)
         End Set
     End Property
     ''' <summary>
@@ -96,11 +96,11 @@ Public Class Video
     ''' </summary>
     Public Property RowNumber() As Double
         Get
-            Dim Result As Object = ReadTag("VALNERIO DATAPOINT SHAPEVIDEO ROWNUMBER")
+            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ROWNUMBER")
             Return Result
         End Get
         Set(ByVal Value As Double)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO ROWNUMBER", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ROWNUMBER", Value)
         End Set
     End Property
 
@@ -117,28 +117,28 @@ Public Class Video
     ''' </summary>
     Public Property VideoColumnContains() As enumVideoColumnContains
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINS") Is Nothing Then Return -1 Else Return ReadTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINS")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINS") Is Nothing Then Return -1 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINS")
         End Get
         Set(ByVal Value As enumVideoColumnContains)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINS", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINS", Value)
         End Set
     End Property
     Public Property VideoColumnContainsFolder() As String
         Get
-            Dim Result As Object = ReadTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER")
+            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER")
             Return Result
         End Get
         Set(ByVal Value As String)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER", Value)
         End Set
     End Property
     Public Property VideoColumnContainsExtension() As String
         Get
-            Dim Result As Object = ReadTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION")
+            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION")
             Return Result
         End Get
         Set(ByVal Value As String)
-            WriteTag("VALNERIO DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION", Value)
         End Set
     End Property
     ''' <summary>

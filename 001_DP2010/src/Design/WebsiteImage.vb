@@ -7,7 +7,7 @@ Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 
 Namespace Design
 ''' <summary>
-''' Settings for a web page snapshot are stored as shape tags named "VALNERIO DATAPOINT SHAPEWEBIMAGE
+''' Settings for a web page snapshot are stored as shape tags named "PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE
 ''' ...". Each getter returns a fixed default while its tag is missing.
 ''' </summary>
 Public Class WebsiteImage
@@ -82,10 +82,10 @@ Public Class WebsiteImage
 
     Public Property URL As String
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE URL") Is Nothing Then Return "https://www.slideware.example" Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE URL")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE URL") Is Nothing Then Return "https://www.slideware.example" Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE URL")
         End Get
         Set(ByVal Value As String)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE URL", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE URL", Value)
         End Set
     End Property
 
@@ -97,7 +97,7 @@ Public Class WebsiteImage
     ''' </summary>
     Public Property PictureFilename As String
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME") Is Nothing Then
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME") Is Nothing Then
                 Dim myTemp As String = My.Computer.FileSystem.SpecialDirectories.Temp
                 If System.IO.Directory.Exists(myTemp) Then
                     myTemp = myTemp & "\" & My.Application.Info.Title & "\WebURL"
@@ -110,94 +110,94 @@ Public Class WebsiteImage
                     End If
                 End If
             Else
-                Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME")
+                Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME")
             End If
         End Get
         Set(ByVal Value As String)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE PICTUREFILENAME", Value)
         End Set
     End Property
     Public Property FullSize As Boolean
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE FULLSIZE") Is Nothing Then Return True Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE FULLSIZE")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE FULLSIZE") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE FULLSIZE")
         End Get
         Set(ByVal Value As Boolean)
             ' True is stored as "-1" and False as "0". On read, any non-zero number converts back
             ' to True.
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE FULLSIZE", CInt(Value))
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE FULLSIZE", CInt(Value))
         End Set
     End Property
     Public Property ImageWidth As Single
         Get
             ' The default snapshot size is 1280 by 800 when no width or height tag is stored.
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE WIDTH") Is Nothing Then Return 1280 Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE WIDTH")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE WIDTH") Is Nothing Then Return 1280 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE WIDTH")
         End Get
         Set(ByVal Value As Single)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE WIDTH", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE WIDTH", Value)
         End Set
     End Property
     Public Property ImageHeight As Single
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE HEIGHT") Is Nothing Then Return 800 Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE HEIGHT")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE HEIGHT") Is Nothing Then Return 800 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE HEIGHT")
         End Get
         Set(ByVal Value As Single)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE HEIGHT", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE HEIGHT", Value)
         End Set
     End Property
     Public Property Timeout As Single
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE TIMEOUT") Is Nothing Then Return 30 Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE TIMEOUT")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE TIMEOUT") Is Nothing Then Return 30 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE TIMEOUT")
         End Get
         Set(ByVal Value As Single)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE TIMEOUT", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE TIMEOUT", Value)
         End Set
     End Property
     Public Property Delay As Single
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE DELAY") Is Nothing Then Return 3 Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE DELAY")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE DELAY") Is Nothing Then Return 3 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE DELAY")
         End Get
         Set(ByVal Value As Single)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE DELAY", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE DELAY", Value)
         End Set
     End Property
     Public Property EnableScripts As Boolean
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS") Is Nothing Then Return True Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS")
         End Get
         Set(ByVal Value As Boolean)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS", CInt(Value))
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLESCRIPTS", CInt(Value))
         End Set
     End Property
     Public Property EnableJava As Boolean
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEJAVA") Is Nothing Then Return True Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEJAVA")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEJAVA") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEJAVA")
         End Get
         Set(ByVal Value As Boolean)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEJAVA", CInt(Value))
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEJAVA", CInt(Value))
         End Set
     End Property
     Public Property EnableActiveX As Boolean
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX") Is Nothing Then Return True Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX")
         End Get
         Set(ByVal Value As Boolean)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX", CInt(Value))
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE ENABLEACTIVEX", CInt(Value))
         End Set
     End Property
     Public Property RefreshContinuously As Boolean
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY") Is Nothing Then Return True Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY")
         End Get
         Set(ByVal Value As Boolean)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY", CInt(Value))
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHCONTINUOUSLY", CInt(Value))
         End Set
     End Property
     Public Property RefreshRate As Double
         Get
-            If ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHRATE") Is Nothing Then Return 30 Else Return ReadTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHRATE")
+            If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHRATE") Is Nothing Then Return 30 Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHRATE")
         End Get
         Set(ByVal Value As Double)
-            WriteTag("VALNERIO DATAPOINT SHAPEWEBIMAGE REFRESHRATE", Value)
+            WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEWEBIMAGE REFRESHRATE", Value)
         End Set
     End Property
 

@@ -6,7 +6,7 @@ Namespace Runtime
 Public Class SlideShowControl
 	Public Key As String
 	Public PresentationName As String
-	Public ShapeType As DP2010.Design.Shape.enumShapeType
+	Public Property ShapeType As DP2010.Design.Shape.enumShapeType
 	Public Shape As Object
 	Public SlideNumber As Double
 End Class

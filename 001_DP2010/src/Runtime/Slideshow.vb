@@ -95,7 +95,7 @@ Namespace Runtime
                 If PresProps.RefreshOnSlideShowStart Then
 
                     _DataServer.Refresh(PresProps.Name, True)
-                    _DataServer.DataServerInUse(PresProps.Name) = True
+                    _DataServer.AutoRefresh(PresProps.Name) = True
 
                     Try
                         ' Nothing assigns this variable, so master tables receive no slide update
@@ -1211,7 +1211,7 @@ Namespace Runtime
                         LogMessageToFile("StopSlideShow stopping dataserver")
                         If Not _DataServer Is Nothing Then
 
-                            _DataServer.DataServerInUse(Pres.FullName) = False
+                            _DataServer.AutoRefresh(Pres.FullName) = False
                             Dim RuntimeShape As SlideShowControl
 
                             For Each RuntimeShape In _SlideShowControls

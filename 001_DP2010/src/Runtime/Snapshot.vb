@@ -2735,7 +2735,7 @@ Public Class Snapshot
                             Exit For
                         End If
                     Next
-                    If sldprop(Shape) Then
+                    If sldprop.IsDataScrolling(Shape) Then
                         For i As Integer = 1 To CInt(MasterRowNumber - 1)
                             If i <= dt.Rows.Count Then
                                 dt.Rows(i - 1).Delete()

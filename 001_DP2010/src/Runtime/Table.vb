@@ -313,6 +313,19 @@ Public Class Table
         _ColumnSelectionApplied = True
     End Sub
 
+    ''' <summary>
+    ''' Empties the cells the data fills, from StartFillingRowsAt and StartFillingColumnsAt to the
+    ''' table's end, so the saved file holds no data; the next Apply fills them again.
+    ''' </summary>
+    Public Sub BlankOnSave_Set()
+        If _Shape Is Nothing OrElse Not CBool(_Shape.HasTable) Then Exit Sub
+        For r As Integer = Math.Max(1, CInt(_StartFillingRowsAt)) To _Shape.Table.Rows.Count
+            For c As Integer = Math.Max(1, CInt(_StartFillingColumnsAt)) To _Shape.Table.Columns.Count
+                _Shape.Table.Cell(r, c).Shape.TextFrame.TextRange.Text = ""
+            Next
+        Next
+    End Sub
+
     Public Sub Apply()
         ' The scroll position is read once, so the whole page is drawn from one offset even if the
         ' position changes during this call.

@@ -138,7 +138,7 @@ Public Class WebsiteImage
     Private _CachedFilename As String = ""
     Private _CachedTimeStamp As Date
     Private _IntelligentRefreshing As Boolean = True
-    Private _ParentSlide As Slide
+    Private _ParentSlide As PowerPoint.Slide
 
 #Disable Warning IDE1006 ' Naming Styles
     Public Property AutoRefresh As Boolean
