@@ -94,7 +94,8 @@ namespace RssDataProvider
             if (running) { stopped = true; return; }
             if (closed) return;
             closed = true;
-            string xml = text.ToString();
+            // A byte-order mark decoded into the text is not part of the document.
+            string xml = text.ToString().TrimStart('\uFEFF');
             text.Length = 0;
             if (xml.Trim().Length == 0) return;
             System.Xml.XmlDocument doc = new System.Xml.XmlDocument();
