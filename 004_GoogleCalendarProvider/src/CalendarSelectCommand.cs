@@ -18,13 +18,13 @@ namespace GoogleCalendarProvider {
       if (!ConnectionStringUtil.isNullOrEmpty(rowsNext)) {
         String[] sResultsSoFarToken = ConnectionStringUtil.split(rowsNext, "|");
         qspRequestVariables.setValue("resultsSoFar", sResultsSoFarToken[0]);
-        uriHelper.addParam(new QueryParam("pageToken", sResultsSoFarToken[1]));
+        uriHelper.AddParam(new QueryParam("pageToken", sResultsSoFarToken[1]));
       }
       qspRequestVariables.setValue("limit", qspSelect.GetSelect().GetLimit().ToString());
-      qspRequestVariables.setValue("url", "https://www.googleapis.com/calendar/v3" + uriHelper.buildUri());
+      qspRequestVariables.setValue("url", "https://www.googleapis.com/calendar/v3" + uriHelper.BuildQueryString());
       qspRequestVariables.setValue("requestType", "GET");
       if (ConnectionStringUtil.isNullOrEmpty(requestProtocol.getValue("repeatElementXPath"))) {
-        qspRequestVariables.setValue("repeatElementXPath", uriHelper.isSingleEntity() ? "/json" : "/json/items");
+        qspRequestVariables.setValue("repeatElementXPath", uriHelper.HasKeyFilter() ? "/json" : "/json/items");
       }
       ColumnInfo[] columns = oTableInfo.getColumns();
       for (int i=0; i<columns.Length; i++) {

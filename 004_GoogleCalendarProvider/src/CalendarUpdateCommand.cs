@@ -16,8 +16,8 @@ namespace GoogleCalendarProvider {
       qspRequestVariables.setValue("alldayevent", requestProtocol.getValue("AllDayEvent"));
       qspRequestVariables.setValue("hasDates", (!ConnectionStringUtil.isNullOrEmpty(requestProtocol.getValue("StartDate")) &&
         !ConnectionStringUtil.isNullOrEmpty(requestProtocol.getValue("EndDate"))).ToString());
-      qspRequestVariables.setValue("url", "https://www.googleapis.com/calendar/v3" + uriHelper.buildUri() + "/" + id);
-      qspRequestVariables.setValue("postdata", buildPostData(uriHelper.buildUriVariables(
+      qspRequestVariables.setValue("url", "https://www.googleapis.com/calendar/v3" + uriHelper.BuildQueryString() + "/" + id);
+      qspRequestVariables.setValue("postdata", buildPostData(uriHelper.BuildColumnValues(
         qspSelect.GetStatement().GetColumns())));
       qspRequestVariables.setValue("requesttype", "PATCH");
       qspRequestVariables.setValue("repeatElementXPath", "/json");

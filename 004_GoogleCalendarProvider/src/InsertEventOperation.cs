@@ -7,7 +7,7 @@ namespace GoogleCalendarProvider {
 			string result = "";
 			return result;
 		}
-		public void PrepareInsertRequest(HttpClientHelper context)
+		public void Execute(HttpClientHelper context)
         {
 			base.v(context, EvdeFen.Sql.StatementType.INSERT);
 			this.dqz.st("alldayevent", context.dC("AllDayEvent"));
@@ -32,7 +32,7 @@ namespace GoogleCalendarProvider {
 				}
 			}
 		}
-		public void AddResult(HttpHeaderSet record)
+		public void HandleRecord(HttpHeaderSet record)
         {
 			this.results.Add(record);
 		}

@@ -43,14 +43,14 @@ namespace GoogleCalendarProvider {
         EncodingProtocol encodingProtocol = new EncodingProtocol(requestConnection, normalizationProtocol);
         ProtocolTracingStreamBuilder protocolTracingStreamBuilder = new ProtocolTracingStreamBuilder(requestConnection, encodingProtocol);
         ConcurrencyProtocol concurrencyProtocol = new ConcurrencyProtocol(requestConnection, protocolTracingStreamBuilder);
-        Reconnector reconnector = new Reconnector(requestConnection, concurrencyProtocol);
+        RetryingDataAccess reconnector = new RetryingDataAccess(requestConnection, concurrencyProtocol);
         return reconnector;
       }
       else {
         NormalizationProtocol normalizationProtocol = new NormalizationProtocol(requestConnection, null);
         EncodingProtocol encodingProtocol = new EncodingProtocol(requestConnection, normalizationProtocol);
         ConcurrencyProtocol concurrencyProtocol = new ConcurrencyProtocol(requestConnection, encodingProtocol);
-        Reconnector reconnector = new Reconnector(requestConnection, concurrencyProtocol);
+        RetryingDataAccess reconnector = new RetryingDataAccess(requestConnection, concurrencyProtocol);
         return reconnector;
       }
     }

@@ -17,6 +17,12 @@ namespace GoogleCalendarProvider
 
 		private ConnectionRecovery recovery;
 
+		public RetryingDataAccess(IDataConnection connection, IDataAccess inner)
+		{
+			this.inner = inner;
+			this.recovery = new ConnectionRecovery();
+		}
+
 		/// <summary>
 		/// Returns null when there is no inner layer.
 		/// </summary>

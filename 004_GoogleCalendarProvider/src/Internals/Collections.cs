@@ -86,6 +86,8 @@ namespace GoogleCalendarProvider {
 		public void put(TKey key, TValue value) { this[key] = value; }
 		public int size() { return Count; }
 		public void x(TKey key, TValue value) { this[key] = value; }
+		public TValue Get(TKey key) { return getValue(key); }
+		public void Put(TKey key, TValue value) { this[key] = value; }
 		public TValue D(TKey key) { return getValue(key); }
 		public int g() { return Count; }
 		/// <summary>Walks the keys.</summary>
@@ -114,6 +116,7 @@ namespace GoogleCalendarProvider {
 		public void H(object key, object value) { this[key] = value; }
 		public object M(object key) { return this[key]; }
 		public int U() { return Count; }
+		public void SetValue(object key, object value) { this[key] = value; }
 		/// <summary>Walks the keys.</summary>
 		public NodeEnumerator H() { return new NodeEnumerator(new ArrayList(Keys).GetEnumerator()); }
 	}

@@ -58,6 +58,20 @@ namespace GoogleCalendarProvider {
 			}
 		}
 
+		/// <summary>
+		/// A column from a row that describes it (ColumnName, DataTypeName, IsKey, IsReadOnly,
+		/// IsNullable, Description); its other:* and IsPseudoColumn values become extra information.
+		/// </summary>
+		public static ColumnInfo FromRow(HttpHeaderSet row, string table, int ordinal) {
+			global::SharePointProvider.RequestParameters extra = new global::SharePointProvider.RequestParameters();
+			foreach (string name in row.getNames())
+				if (name.StartsWith("other:") || name == "ispseudocolumn") extra.Add(name, row.getValue(name));
+			string typeName = row.getValue("DataTypeName") ?? "string";
+			return new ColumnInfo(ordinal, null, "EvdeFen", "GoogleCalendar", table, table, row.getValue("ColumnName"), row.getValue("ColumnName"), DataType(typeName), 2000, 0, 0, typeName,
+				false, false, false, ConnectionStringUtil.WF(row.getValue("IsNullable"), true), ConnectionStringUtil.WF(row.getValue("IsReadOnly"), false),
+				ConnectionStringUtil.WF(row.getValue("IsKey"), false), false, row.getValue("Description"), null, extra);
+		}
+
 		private static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;

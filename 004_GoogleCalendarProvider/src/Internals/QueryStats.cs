@@ -1,0 +1,52 @@
+using System;
+using System.Collections.Generic;
+
+namespace GoogleCalendarProvider {
+	/// <summary>
+	/// One query a connection ran or runs (sys_querystats): its id (o), connection id (E), SQL
+	/// (Q), whether it still runs (B), its start (D) and the rows it affected (C).
+	/// </summary>
+	internal sealed class jK {
+		public string o;
+		public string E;
+		public string Q;
+		public bool B;
+		public TimeStamp D;
+		public long C;
+	}
+
+	/// <summary>
+	/// Keeps the queries the connections run: Start registers one, End marks it done with its row
+	/// count, g lists them for a connection id and a query id (null for any).
+	/// </summary>
+	internal static class ProgressTracker {
+		private static readonly List<jK> queries = new List<jK>();
+		private static int lastId;
+
+		public static jK Start(string connectionId, string sql) {
+			jK q = new jK();
+			lock (queries) {
+				q.o = (++lastId).ToString();
+				q.E = connectionId;
+				q.Q = sql;
+				q.B = true;
+				q.D = new TimeStamp(DateTime.Now);
+				queries.Add(q);
+			}
+			return q;
+		}
+
+		public static void End(jK query, long affectedRows) {
+			lock (queries) {
+				query.B = false;
+				query.C = affectedRows;
+			}
+		}
+
+		public static jK[] g(string connectionId, string queryId) {
+			lock (queries) {
+				return queries.FindAll(q => (connectionId == null || q.E == connectionId) && (queryId == null || q.o == queryId)).ToArray();
+			}
+		}
+	}
+}
