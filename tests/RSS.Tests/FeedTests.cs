@@ -149,5 +149,16 @@ namespace RSS.Tests
                 Assert.Throws<NotSupportedException>(() => new RSSCommand("SELECT * FROM [Local_News_Today] WHERE title = 'x'", connection).ExecuteReader());
             }
         }
+
+        [Fact]
+        public void FeedThatIsNotFoundFailsTheSchemaRead()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/missing.rss")))
+            {
+                RSSException e = Assert.Throws<RSSException>(() => connection.GetSchema("TABLES"));
+                Assert.Contains("404", e.Message);
+            }
+        }
     }
 }
