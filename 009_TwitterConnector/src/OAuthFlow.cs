@@ -142,7 +142,7 @@ namespace Twitter.Connector
             string response;
             try
             {
-                response = connector.ExecuteRequest(builder, info, settings, "POST", tokenUrl, connector.ExtraParameters(), context, false, null, false);
+                response = connector.ExecuteRequest(builder, info, settings, "POST", tokenUrl, connector.ExtraParameters(), context, false, null, true);
             }
             catch (ConnectorException)
             {

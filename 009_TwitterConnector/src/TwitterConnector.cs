@@ -140,18 +140,20 @@ namespace Twitter.Connector
             return context;
         }
 
-        public string Execute(RequestBuilder builder, RequestInfo info, ExecutionContext2 executionContext, string method, string url, ItemBag parameters, IOperationContext connection, bool raw, string body, bool sign)
+        public string Execute(RequestBuilder builder, RequestInfo info, ExecutionContext2 executionContext, string method, string url, ItemBag parameters, IOperationContext connection, bool raw, string body, bool readResponse)
         {
-            return ExecuteRequest(builder, info, executionContext, method, url, parameters, connection, raw, body, sign);
+            return ExecuteRequest(builder, info, executionContext, method, url, parameters, connection, raw, body, readResponse);
         }
 
         /// <summary>
         /// Sends the request and returns the body of the answer. GET and DELETE carry the
         /// parameters in the query string, other methods in a form body unless a body is given (then
-        /// the parameters go into the query string). An answer of 400 or above throws with the
-        /// service's error text.
+        /// the parameters go into the query string). The request carries an explicit authorization
+        /// setting, else the bearer token with app-only authentication, else the OAuth 1.0a
+        /// signature. Without readResponse the answer goes to the listener of the builder as it
+        /// arrives (streams). An answer of 400 or above throws with the service's error text.
         /// </summary>
-        public string ExecuteRequest(RequestBuilder builder, RequestInfo info, ExecutionContext2 executionContext, string method, string url, ItemBag parameters, IOperationContext connection, bool raw, string body, bool sign)
+        public string ExecuteRequest(RequestBuilder builder, RequestInfo info, ExecutionContext2 executionContext, string method, string url, ItemBag parameters, IOperationContext connection, bool raw, string body, bool readResponse)
         {
             ExecutionContext2 settings = Settings(info, connection ?? context);
             if (parameters == null)
@@ -167,21 +169,16 @@ namespace Twitter.Connector
             request.Method = method;
             request.UserAgent = "TwitterConnector";
             int timeout = StringHelper.Pm(settings.LL("timeout"), 60);
-            if (timeout > 0)
-                request.Timeout = request.ReadWriteTimeout = timeout * 1000;
+            request.Timeout = request.ReadWriteTimeout = timeout > 0 ? timeout * 1000 : System.Threading.Timeout.Infinite;
             ApplyProxy(request, settings);
             ApplyServerCertificate(request, settings);
 
-            if (!sign && !StringHelper.Ry(settings.LL("authorization")))
+            if (!StringHelper.Ry(settings.LL("authorization")))
                 request.Headers["Authorization"] = settings.LL("authorization");
-            if (sign)
-            {
-                bool appOnly = StringHelper.PL(settings.LL("use_app_only_authentication"), false);
-                if (appOnly)
-                    request.Headers["Authorization"] = "Bearer " + Callback();
-                else
-                    request.Headers["Authorization"] = SignatureHeader(method, url, parameters, inQuery || body == null);
-            }
+            else if (StringHelper.PL(settings.LL("use_app_only_authentication"), false))
+                request.Headers["Authorization"] = "Bearer " + Callback();
+            else if (!StringHelper.Ry(ConsumerKey()))
+                request.Headers["Authorization"] = SignatureHeader(method, url, parameters, inQuery || body == null);
 
             byte[] payload = null;
             if (body != null)
@@ -218,7 +215,7 @@ namespace Twitter.Connector
                 foreach (string name in response.Headers.AllKeys)
                     builder.Headers().E(name.ToLowerInvariant(), response.Headers[name]);
                 IStreamListener listener = builder.Listener() as IStreamListener;
-                if (listener != null && (int)response.StatusCode < 400)
+                if (!readResponse && listener != null && (int)response.StatusCode < 400)
                 {
                     Stream(response, builder, listener);
                     return "";
