@@ -1,0 +1,33 @@
+using System;
+using System.Data.CData.GoogleCalendar;
+using Xunit;
+
+namespace GoogleCalendar.Tests
+{
+    public class ConnectionStringBuilderTests
+    {
+        [Fact]
+        public void ReadsSettingsByDisplayOrPropertyNameAndWritesThemBack()
+        {
+            GoogleCalendarConnectionStringBuilder builder = new GoogleCalendarConnectionStringBuilder(
+                "OAuth Access Token=abc;ProxyServer=127.0.0.1;proxy port=8080;SSLServerCert='*';Timeout=30");
+
+            Assert.Equal("abc", builder.OAuthAccessToken);
+            Assert.Equal("127.0.0.1", builder.ProxyServer);
+            Assert.Equal("8080", builder.ProxyPort);
+            Assert.Equal("*", builder.SSLServerCert);
+            Assert.Equal("30", builder.Timeout);
+            Assert.Equal("OFF", builder.InitiateOAuth);
+
+            GoogleCalendarConnectionStringBuilder again = new GoogleCalendarConnectionStringBuilder(builder.ConnectionString);
+            Assert.Equal("abc", again.OAuthAccessToken);
+            Assert.Equal("8080", again.ProxyPort);
+        }
+
+        [Fact]
+        public void RejectsAnUnknownKeyword()
+        {
+            Assert.Throws<ArgumentException>(() => new GoogleCalendarConnectionStringBuilder("NoSuchSetting=1"));
+        }
+    }
+}
