@@ -1,0 +1,49 @@
+using System.Collections.Generic;
+using System.Linq;
+using Twitter.Connector;
+using Xunit;
+
+namespace Twitter.Tests
+{
+    public class StreamTests
+    {
+        private sealed class Rows : IRowReceiver
+        {
+            public readonly List<ExecutionContext2> All = new List<ExecutionContext2>();
+            public void ReceiveRow(ExecutionContext2 row) { All.Add(row); }
+        }
+
+        [Fact]
+        public void FilteredStreamTurnsEachLineIntoARow()
+        {
+            string body = "{\"id\":7,\"text\":\"first\",\"user\":{\"screen_name\":\"alice\"}}\r\n\r\n" +
+                          "{\"id\":8,\"text\":\"second\",\"user\":{\"screen_name\":\"bob\"}}\r\n";
+            using (LocalTwitterServer server = new LocalTwitterServer(r => body))
+            {
+                RecordAdapter input = new RecordAdapter();
+                input.eP("oauth_client_id", "consumer-key");
+                input.eP("oauth_client_secret", "consumer-secret");
+                input.eP("token", "access-token");
+                input.eP("secret_key", "access-secret");
+                input.eP("proxy_server", "127.0.0.1");
+                input.eP("proxy_port", server.Port.ToString());
+                input.eP("sslcert", server.Thumbprint);
+                input.eP("streamtype", "public");
+                input.eP("parameter:name#", "track");
+                input.eP("parameter:value#", "news");
+                Rows rows = new Rows();
+
+                new FilterStreamOperation().Execute(new ContextWrapper(input, rows));
+
+                LocalTwitterServer.Request request = server.Requests.Single();
+                Assert.Equal("stream.twitter.com:443", request.Host);
+                Assert.Equal("POST", request.Method);
+                Assert.Equal("/1.1/statuses/filter.json", request.Target);
+                Assert.Equal("track=news", request.Body);
+                Assert.StartsWith("OAuth ", request.Headers["Authorization"]);
+                Assert.Equal(new[] { "7", "8" }, rows.All.Select(r => r.LL("id")).ToArray());
+                Assert.Equal("bob", rows.All[1].LL("user_screen_name"));
+            }
+        }
+    }
+}
