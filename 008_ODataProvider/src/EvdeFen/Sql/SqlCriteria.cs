@@ -32,6 +32,21 @@ namespace EvdeFen.Sql
             _customOp = customOp;
         }
 
+        /// <summary>
+        /// A comparison a provider has rewritten into a predicate of its own: customOp "PREDICT TRUE"
+        /// marks a left side that is itself the condition (MATCH ... AGAINST), written alone.
+        /// </summary>
+        public SqlCriteria(SqlExpression left, ComparisonType op, string customOp, SqlExpression right) : this(left, op, right)
+        {
+            _customOp = customOp;
+        }
+
+        /// <summary>True when the left side stands for the whole condition (custom operator PREDICT TRUE).</summary>
+        public bool IsPredictTrue()
+        {
+            return string.Equals(_customOp, "PREDICT TRUE", StringComparison.OrdinalIgnoreCase);
+        }
+
         public SqlExpression GetLeft()
         {
             return _left;

@@ -671,7 +671,7 @@ namespace EvdeFen.Sql
             {
                 SqlCriteria criteria = (SqlCriteria)expr;
                 WriteExpr(sb, criteria.GetLeft());
-                if (criteria.GetOperator() == ComparisonType.NONE || criteria.GetRight() == null)
+                if (criteria.GetOperator() == ComparisonType.NONE || criteria.GetRight() == null || criteria.IsPredictTrue())
                     return;
                 sb.Append(' ').Append(criteria.GetOperatorAsString()).Append(' ');
                 WriteExpr(sb, criteria.GetRight());
