@@ -1,0 +1,60 @@
+Imports System.IO
+Imports Xunit
+Imports Microsoft.Office.Core
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The add-in started as the host starts it (tools runtime: constructor, Initialize, data
+''' bindings, ribbons, FinishInitialization), once per test run, since its Globals are set once.
+''' </summary>
+Public Class StartedAddIn
+    Public ReadOnly App As New PowerPoint.Application
+
+    Private Class Services
+        Implements IServiceProvider
+        Private ReadOnly _App As PowerPoint.Application
+        Public Sub New(App As PowerPoint.Application)
+            _App = App
+        End Sub
+        Public Function GetService(serviceType As Type) As Object Implements IServiceProvider.GetService
+            Return If(serviceType.IsInstanceOfType(_App), _App, Nothing)
+        End Function
+    End Class
+
+    Public Sub New()
+        Dim AddIn As Microsoft.VisualStudio.Tools.Applications.Runtime.IEntryPoint = New DataPoint(New Microsoft.Office.Tools.Factory, New Services(App))
+        AddIn.Initialize()
+        AddIn.InitializeDataBindings()
+        AddIn.CreateRibbonObjects()
+        AddIn.FinishInitialization()
+    End Sub
+
+    Public Function LogText() As String
+        SyncLock PPLIB.Logging
+            Return If(File.Exists(PPLIB.Logging.LogFile), File.ReadAllText(PPLIB.Logging.LogFile), "")
+        End SyncLock
+    End Function
+End Class
+
+<CollectionDefinition("Started add-in")>
+Public Class StartedAddInCollection
+    Implements ICollectionFixture(Of StartedAddIn)
+End Class
+
+<Collection("Started add-in")>
+Public Class StartTests
+    Private ReadOnly _AddIn As StartedAddIn
+
+    Public Sub New(AddIn As StartedAddIn)
+        _AddIn = AddIn
+    End Sub
+
+    <Fact>
+    Public Sub StartupCreatesTheFrameworkWithItsLibraryAndRibbon()
+        Assert.NotNull(DPFW)
+        Assert.NotNull(PPLIB)
+        Assert.NotNull(Globals.Ribbons.Ribbon1)
+        Assert.Contains("Startup " & _ProgramName, _AddIn.LogText())
+    End Sub
+
+End Class
