@@ -49,7 +49,7 @@ namespace Exchange.Tests {
 			}
 			IKd context = new IKd(input);
 			context.Put("connection", connection);
-			context.Put("query", SqlParser.Parse(sql));
+			context.Put("query", sql == null ? null : SqlParser.Parse(sql));
 			procedure.R(context);
 			return context.Published();
 		}
@@ -135,6 +135,20 @@ namespace Exchange.Tests {
 				Assert.Equal("Single", row.nX("CalendarItemType"));
 				Assert.Equal("ann@example.test", row.nX("OrganizerEmailAddress"));
 				Assert.Contains("<t:DeletedOccurrence>", row.nX("DeletedOccurrences_Aggregate"));
+			}
+		}
+
+		[Fact]
+		public void TestConnectionReadsOneInboxItemAndFailsWithTheServerMessage() {
+			List<string> requests = new List<string>();
+			string fault = string.Format(Envelope, "<m:FindItemResponse" + Messages + "><m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Error\"><m:MessageText>The specified object was not found in the store.</m:MessageText><m:ResponseCode>ErrorItemNotFound</m:ResponseCode></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse>");
+			using (LocalEws ews = new LocalEws(request => { requests.Add(request); return FindItem(); })) {
+				Run(new gIX(), ews, null, null);
+				Assert.Contains("<t:DistinguishedFolderId Id=\"inbox\"/>", requests[0]);
+			}
+			using (LocalEws ews = new LocalEws(request => fault)) {
+				Exception error = Assert.ThrowsAny<Exception>(() => Run(new gIX(), ews, null, null));
+				Assert.Contains("The specified object was not found in the store.", error.Message);
 			}
 		}
 	}
