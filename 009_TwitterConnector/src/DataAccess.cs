@@ -12,8 +12,8 @@ namespace Twitter.Connector
     /// statement by the schema script of its table or procedure. The script part for the
     /// statement's method (GET for SELECT, POST for INSERT, MERGE for UPDATE, DELETE) is read in
     /// order: mirorel:set puts an input value, mirorel:throw raises its error, mirorel:call runs
-    /// the registered operation ("twitteradoOperation": MELMETRO.TWITTERADOOPS.OPERATION) on the
-    /// inputs, and its rows are the result. Equality criteria of the WHERE clause and the
+    /// the operation registered under the call's name (twitteradoOperation: the key ending in
+    /// TWITTERADOOPS.OPERATION) on the inputs, and its rows are the result. Equality criteria of the WHERE clause and the
     /// procedure's parameters are inputs too.
     /// </summary>
     internal class BaseDataAccess : ProxyIDataAccess
@@ -97,16 +97,29 @@ namespace Twitter.Connector
             return new RowResultSet(columns, rows);
         }
 
-        /// <summary>"twitteradoOperation" -> the type registered as MELMETRO.TWITTERADOOPS.OPERATION.</summary>
+        /// <summary>"twitteradoOperation" -> the type registered under the key ending in TWITTERADOOPS.OPERATION.</summary>
         private static ICommand Operation(string op)
         {
             string name = op.StartsWith("twitterado", StringComparison.OrdinalIgnoreCase) ? op.Substring("twitterado".Length) : op;
-            Type type = TwitterProviderSetup.OperationTypes.M("MELMETRO.TWITTERADOOPS." + name.ToUpperInvariant());
-            if (type == null && TwitterProviderSetup.FallbackOperationTypes != null)
-                type = TwitterProviderSetup.FallbackOperationTypes.M("MELMETRO.TWITTERADOOPS." + name.ToUpperInvariant());
+            string suffix = "TWITTERADOOPS." + name.ToUpperInvariant();
+            Type type = Find(TwitterProviderSetup.OperationTypes, suffix) ?? Find(TwitterProviderSetup.FallbackOperationTypes, suffix);
             if (type == null)
                 throw new ConnectorException("", "The operation [" + op + "] does not exist.");
             return (ICommand)Activator.CreateInstance(type);
+        }
+
+        private static Type Find(IndexTable<string, Type> types, string suffix)
+        {
+            if (types == null)
+                return null;
+            Cursor keys = types.i();
+            while (keys.LH())
+            {
+                string key = (string)keys.Lg();
+                if (key.EndsWith("." + suffix, StringComparison.Ordinal))
+                    return types.M(key);
+            }
+            return null;
         }
 
         private static string MethodOf(StatementType type)
