@@ -86,27 +86,6 @@ Partial Public Class DataPointFramework
     End Sub
 
     ''' <summary>
-    ''' The ribbon's row buttons (+1, -1 and the row box) start disabled; they are enabled while a
-    ''' single DataPoint shape is selected.
-    ''' </summary>
-    Private Sub WindowSelectionChange(ByVal Sel As Microsoft.Office.Interop.PowerPoint.Selection)
-        Try
-            Dim Shp As Microsoft.Office.Interop.PowerPoint.Shape = Utils.SelectedShape()
-            Dim IsDataPointShape As Boolean = False
-            If Not Shp Is Nothing Then
-                IsDataPointShape = (New Design.Shape(Utils.ActivePresentation(), Shp, "").ShapeType <> Design.Shape.enumShapeType.[Nothing])
-            End If
-            With Globals.Ribbons.Ribbon1
-                .ButtonShapesPlus1.Enabled = IsDataPointShape
-                .ButtonShapesMinus1.Enabled = IsDataPointShape
-                .EditBoxRow.Enabled = IsDataPointShape
-            End With
-        Catch ex As Exception
-            LogMessageToFile("Error WindowSelectionChange: " & ex.Message)
-        End Try
-    End Sub
-
-    ''' <summary>
     ''' A slide show gets its own runtime object, which binds the data shapes to the data server.
     ''' </summary>
     Private Sub SlideShowBegin(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow)

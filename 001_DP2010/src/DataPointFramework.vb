@@ -56,8 +56,6 @@ Partial Public Class DataPointFramework
     End Sub
     Partial Private Sub PresentationCloseFinal(ByVal Pres As Microsoft.Office.Interop.PowerPoint.Presentation)
     End Sub
-    Partial Private Sub WindowSelectionChange(ByVal Sel As Microsoft.Office.Interop.PowerPoint.Selection)
-    End Sub
     Partial Private Sub SlideShowBegin(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow)
     End Sub
     Partial Private Sub SlideShowNextSlide(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow)
@@ -128,8 +126,25 @@ Partial Public Class DataPointFramework
         LogMessageToFile("WindowDeactivate " & Pres.FullName)
     End Sub
 
+    ''' <summary>
+    ''' The ribbon's row buttons (+1, -1 and the row box) start disabled; they are enabled while a
+    ''' single DataPoint shape is selected.
+    ''' </summary>
     Public Sub PowerPoint_WindowSelectionChange(ByVal Sel As Microsoft.Office.Interop.PowerPoint.Selection)
-        WindowSelectionChange(Sel)
+        Try
+            Dim Shp As Microsoft.Office.Interop.PowerPoint.Shape = Utils.SelectedShape()
+            Dim IsDataPointShape As Boolean = False
+            If Not Shp Is Nothing Then
+                IsDataPointShape = (New Design.Shape(Utils.ActivePresentation(), Shp, "").ShapeType <> Design.Shape.enumShapeType.[Nothing])
+            End If
+            With Globals.Ribbons.Ribbon1
+                .ButtonShapesPlus1.Enabled = IsDataPointShape
+                .ButtonShapesMinus1.Enabled = IsDataPointShape
+                .EditBoxRow.Enabled = IsDataPointShape
+            End With
+        Catch ex As Exception
+            LogMessageToFile("Error WindowSelectionChange: " & ex.Message)
+        End Try
     End Sub
 
     Public Sub PowerPoint_SlideShowBegin(ByVal Wn As Microsoft.Office.Interop.PowerPoint.SlideShowWindow)

@@ -47,15 +47,6 @@ Partial Friend Module EventHandler
         If Dialog.ShowDialog() = DialogResult.OK Then CopyProperties(Dialog, Settings)
     End Sub
 
-    ''' <summary>
-    ''' The selected shape, or Nothing after telling the user to select one.
-    ''' </summary>
-    Private Function ShapeToEdit() As PowerPoint.Shape
-        Dim Shp As PowerPoint.Shape = SelectedShape()
-        If Shp Is Nothing Then MsgBox("Select one shape on the slide first.", MsgBoxStyle.Information, _ProgramName)
-        Return Shp
-    End Function
-
     Private Function ActiveSlideIndex() As Integer
         Return Globals.DataPoint.Application.ActiveWindow.View.Slide.SlideIndex
     End Function
@@ -209,37 +200,6 @@ Partial Friend Module EventHandler
         Dim Shp As PowerPoint.Shape = ShapeToEdit()
         If Shp Is Nothing Then Exit Sub
         EditShape(New ShapePointer, New Design.Pointer(ActivePresentation(), Shp, ""))
-    End Sub
-
-    ''' <summary>
-    ''' Removes the DataPoint settings from the selected shape.
-    ''' </summary>
-    Private Sub ShowShapesClear(ByRef Done As Boolean)
-        Done = True
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").Clear()
-    End Sub
-
-    Private Sub ShowShapesPlus1(ByRef Done As Boolean)
-        Done = True
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberPlusOne()
-    End Sub
-
-    Private Sub ShowShapesMinus1(ByRef Done As Boolean)
-        Done = True
-        Dim Shp As PowerPoint.Shape = ShapeToEdit()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberMinusOne()
-    End Sub
-
-    Private Sub ShowShapesSetRowNumber(ByVal Row As Double, ByRef Done As Boolean)
-        Done = True
-        Dim Shp As PowerPoint.Shape = SelectedShape()
-        If Shp Is Nothing Then Exit Sub
-        Call New Design.Shape(ActivePresentation(), Shp, "").SetRowNumber(Row)
     End Sub
 
     ''' <summary>

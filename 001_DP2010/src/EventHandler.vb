@@ -13,6 +13,15 @@ Partial Friend Module EventHandler
         MsgBox(What & " is not available in this build: its dialog or action is not part of it yet.", MsgBoxStyle.Information, _ProgramName)
     End Sub
 
+    ''' <summary>
+    ''' The selected shape, or Nothing after telling the user to select one.
+    ''' </summary>
+    Private Function ShapeToEdit() As PowerPoint.Shape
+        Dim Shp As PowerPoint.Shape = SelectedShape()
+        If Shp Is Nothing Then MsgBox("Select one shape on the slide first.", MsgBoxStyle.Information, _ProgramName)
+        Return Shp
+    End Function
+
     Private Function NoPresentation() As Boolean
         If ActivePresentation() Is Nothing Then
             MsgBox("Open a presentation first.", MsgBoxStyle.Information, _ProgramName)
@@ -191,40 +200,31 @@ Partial Friend Module EventHandler
         NotAvailable("Paste")
     End Sub
 
-    Partial Private Sub ShowShapesClear(ByRef Done As Boolean)
-    End Sub
-
+    ''' <summary>
+    ''' Removes the DataPoint settings from the selected shape.
+    ''' </summary>
     Public Sub ButtonShapesClear()
-        Dim Done As Boolean = False
-        ShowShapesClear(Done)
-        If Not Done Then NotAvailable("Clear")
-    End Sub
-
-    Partial Private Sub ShowShapesPlus1(ByRef Done As Boolean)
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        Call New Design.Shape(ActivePresentation(), Shp, "").Clear()
     End Sub
 
     Public Sub ButtonShapesPlus1()
-        Dim Done As Boolean = False
-        ShowShapesPlus1(Done)
-        If Not Done Then NotAvailable("+1")
-    End Sub
-
-    Partial Private Sub ShowShapesMinus1(ByRef Done As Boolean)
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberPlusOne()
     End Sub
 
     Public Sub ButtonShapesMinus1()
-        Dim Done As Boolean = False
-        ShowShapesMinus1(Done)
-        If Not Done Then NotAvailable("-1")
-    End Sub
-
-    Partial Private Sub ShowShapesSetRowNumber(ByVal Row As Double, ByRef Done As Boolean)
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        Call New Design.Shape(ActivePresentation(), Shp, "").RowNumberMinusOne()
     End Sub
 
     Public Sub ButtonShapesSetRowNumber(ByVal Row As Double)
-        Dim Done As Boolean = False
-        ShowShapesSetRowNumber(Row, Done)
-        If Not Done Then NotAvailable("The row box")
+        Dim Shp As PowerPoint.Shape = SelectedShape()
+        If Shp Is Nothing Then Exit Sub
+        Call New Design.Shape(ActivePresentation(), Shp, "").SetRowNumber(Row)
     End Sub
 
     Partial Private Sub ShowShapesColumnPlus1(ByRef Done As Boolean)

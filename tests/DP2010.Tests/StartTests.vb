@@ -49,12 +49,38 @@ Public Class StartTests
         _AddIn = AddIn
     End Sub
 
+    Private Function NewPresentationWithShape(ByRef Shp As PowerPoint.Shape) As PowerPoint.Presentation
+        Dim Pres As PowerPoint.Presentation = _AddIn.App.Presentations.Add()
+        Pres.Slides.Add(1)
+        Shp = Pres.Slides(1).Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 10, 10, 200, 40)
+        Return Pres
+    End Function
+
     <Fact>
     Public Sub StartupCreatesTheFrameworkWithItsLibraryAndRibbon()
         Assert.NotNull(DPFW)
         Assert.NotNull(PPLIB)
         Assert.NotNull(Globals.Ribbons.Ribbon1)
         Assert.Contains("Startup " & _ProgramName, _AddIn.LogText())
+    End Sub
+
+    <Fact>
+    Public Sub SelectingADataPointShapeEnablesTheRowButtonsAndPlusOneStepsItsRow()
+        Dim Shp As PowerPoint.Shape = Nothing
+        Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
+        Dim Textbox As New Design.Textbox(Pres, Shp, "")
+        Textbox.RowNumber = 2
+        Dim Ribbon As Ribbon = Globals.Ribbons.Ribbon1
+
+        _AddIn.App.ActiveWindow.SelectShapes(Shp)
+        Assert.True(Ribbon.ButtonShapesPlus1.Enabled)
+        Ribbon.ButtonShapesPlus1.PerformClick()
+        Assert.Equal(3.0, New Design.Textbox(Pres, Shp, "").RowNumber)
+
+        Ribbon.ButtonShapesClear.PerformClick()
+        _AddIn.App.ActiveWindow.SelectShapes(Shp)
+        Assert.False(Ribbon.ButtonShapesPlus1.Enabled)
+        Pres.Close()
     End Sub
 
 End Class
