@@ -25,7 +25,9 @@ namespace Exchange.Tests {
 				"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:Body BodyType=\"Text\">Go live</t:Body>" +
 				"<t:Start>2024-03-01T09:00:00Z</t:Start><t:End>2024-03-01T10:00:00Z</t:End><t:Location>Room 1</t:Location>" +
 				"<t:IsAllDayEvent>false</t:IsAllDayEvent><t:IsMeeting>true</t:IsMeeting><t:IsCancelled>false</t:IsCancelled>" +
-				"<t:CalendarItemType>Single</t:CalendarItemType><t:LegacyFreeBusyStatus>Busy</t:LegacyFreeBusyStatus>" +
+				"<t:Recurrence><t:WeeklyRecurrence><t:Interval>2</t:Interval><t:DaysOfWeek>Friday</t:DaysOfWeek></t:WeeklyRecurrence>" +
+				"<t:NoEndRecurrence><t:StartDate>2024-03-01Z</t:StartDate></t:NoEndRecurrence></t:Recurrence>" +
+				"<t:CalendarItemType>RecurringMaster</t:CalendarItemType><t:LegacyFreeBusyStatus>Busy</t:LegacyFreeBusyStatus>" +
 				"<t:Organizer><t:Mailbox><t:Name>Ann</t:Name><t:EmailAddress>ann@example.test</t:EmailAddress></t:Mailbox></t:Organizer>" +
 				"<t:DeletedOccurrences><t:DeletedOccurrence><t:Start>2024-03-08T09:00:00Z</t:Start></t:DeletedOccurrence></t:DeletedOccurrences>" +
 				"</t:CalendarItem></m:Items></m:GetItemResponseMessage></m:ResponseMessages></m:GetItemResponse>");
@@ -132,7 +134,12 @@ namespace Exchange.Tests {
 				Assert.Equal("2024-03-01T09:00:00Z", row.nX("Start"));
 				Assert.Equal("Room 1", row.nX("Location"));
 				Assert.Equal("true", row.nX("IsMeeting"));
-				Assert.Equal("Single", row.nX("CalendarItemType"));
+				Assert.Equal("RecurringMaster", row.nX("CalendarItemType"));
+				Assert.Equal("WeeklyRecurrence", row.nX("Recurrence_Type"));
+				Assert.Equal("2", row.nX("Recurrence_Interval"));
+				Assert.Equal("Friday", row.nX("Recurrence_DaysOfWeek"));
+				Assert.Equal("NoEndRecurrence", row.nX("Recurrence_Duration"));
+				Assert.Equal("2024-03-01Z", row.nX("Recurrence_StartDate"));
 				Assert.Equal("ann@example.test", row.nX("OrganizerEmailAddress"));
 				Assert.Contains("<t:DeletedOccurrence>", row.nX("DeletedOccurrences_Aggregate"));
 			}

@@ -12,7 +12,8 @@ namespace ceo190K {
 	/// attribute names; with no mappings and flatten set, every element below the row becomes an
 	/// attribute named "prefix:child_grandchild" in lower case (attributes as "...@name"). S adds mappings whose
 	/// value is the element's XML, E mappings whose value is base64 MIME text. m parses, Y returns
-	/// the items, I publishes them to the context.
+	/// the items, I publishes them to the context. Mapped fields that the response lacks are left
+	/// out of the item.
 	/// </summary>
 	internal class gg {
 		private readonly IKd context;
@@ -24,7 +25,7 @@ namespace ceo190K {
 		private string rowPath = "";
 		private string repeatPath = null;
 		private bool flatten;
-		private bool keepEmpty;
+		private bool trim;
 		private bool allOccurrences;
 		private INb<IrX> rows = new INb<IrX>();
 
@@ -36,8 +37,8 @@ namespace ceo190K {
 		public void o(string value) { prefix = value ?? ""; }
 		/// <summary>The content type of the response.</summary>
 		public void V(string value) { contentType = value ?? ""; }
-		/// <summary>When set, mapped fields that are absent still give an empty value.</summary>
-		public void A(bool value) { keepEmpty = value; }
+		/// <summary>When set, element text is read without its surrounding white space.</summary>
+		public void A(bool value) { trim = value; }
 		/// <summary>When set, a repeated element gives name#1..name#n besides its first value.</summary>
 		public void I(bool value) { allOccurrences = value; }
 		public void S(IOj value) { aggregateMappings = value ?? new IOj(); }
@@ -105,7 +106,8 @@ namespace ceo190K {
 						values.Add(Encoding.UTF8.GetString(AL.fz(node.InnerText.Trim())));
 					}
 					else {
-						values.Add(node is XmlAttribute ? node.Value : node.InnerText);
+						string text = node is XmlAttribute ? node.Value : node.InnerText;
+						values.Add(trim ? text.Trim() : text);
 					}
 				}
 				Set(item, name, values);
@@ -114,9 +116,6 @@ namespace ceo190K {
 
 		private void Set(IrX item, string name, List<string> values) {
 			if (values.Count == 0) {
-				if (keepEmpty && !item.Has(name)) {
-					item.yc(name, "");
-				}
 				return;
 			}
 			item.yc(name, values[0]);
