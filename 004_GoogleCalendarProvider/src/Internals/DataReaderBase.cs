@@ -108,7 +108,11 @@ namespace GoogleCalendarProvider {
 
 		public override string GetDataTypeName(int ordinal) { return Column(ordinal).GetDataTypeName(); }
 
-		/// <summary>The columns of the result, one row each (ColumnName, ColumnOrdinal, DataType, ...).</summary>
+		/// <summary>
+		/// The columns of the result, one row each (ColumnName, ColumnOrdinal, DataType, ...). The
+		/// service leaves out the fields an item does not have, so only key columns are reported as
+		/// never null.
+		/// </summary>
 		public override DataTable GetSchemaTable() {
 			DataTable table = new DataTable(schemaTableName ?? "SchemaTable");
 			table.Columns.Add("ColumnName"); table.Columns.Add("ColumnOrdinal", typeof(int)); table.Columns.Add("ColumnSize", typeof(int));
@@ -116,7 +120,7 @@ namespace GoogleCalendarProvider {
 			table.Columns.Add("IsKey", typeof(bool)); table.Columns.Add("IsReadOnly", typeof(bool)); table.Columns.Add("BaseTableName"); table.Columns.Add("BaseColumnName");
 			for (int i = 0; i < metadata.Length; i++) {
 				ColumnInfo c = metadata[i];
-				table.Rows.Add(GetName(i), i, c.GetColumnSize(), GetFieldType(i), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsKey(), c.GetIsReadonly(), c.GetTableName(), c.GetColumnName());
+				table.Rows.Add(GetName(i), i, c.GetColumnSize(), GetFieldType(i), c.GetDataTypeName(), !c.GetIsKey(), c.GetIsKey(), c.GetIsReadonly(), c.GetTableName(), c.GetColumnName());
 			}
 			return table;
 		}

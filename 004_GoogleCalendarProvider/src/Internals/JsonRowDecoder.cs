@@ -84,6 +84,7 @@ namespace GoogleCalendarProvider {
 			rowCount += elements.Count;
 			foreach (object element in elements) {
 				HttpHeaderSet row = new HttpHeaderSet();
+				if (rowCallback != null) row.setColumnMap(context.getTableRow().getColumnMap());
 				Flatten(element, "", row);
 				foreach (DictionaryEntry e in extraPaths) {
 					string v = Scalar(Find(root, (string)e.Key));

@@ -84,13 +84,20 @@ namespace GoogleCalendarProvider {
 			HttpHeaderSet row = getTableRow();
 			if (handler != null) {
 				handler.HandleRecord(row);
-				if (getTableRow() == row) setTableRow(new HttpHeaderSet());
+				if (getTableRow() == row) setTableRow(NextRow(row));
 			} else if (parent != null) {
 				parent.next();
 			} else {
-				tableRow = new HttpHeaderSet();
+				tableRow = NextRow(row);
 				rows.Add(row);
 			}
+		}
+
+		/// <summary>A new row with the column map of the row before it.</summary>
+		private static HttpHeaderSet NextRow(HttpHeaderSet row) {
+			HttpHeaderSet next = new HttpHeaderSet();
+			next.setColumnMap(row.getColumnMap());
+			return next;
 		}
 
 		/// <summary>The rows this context kept.</summary>

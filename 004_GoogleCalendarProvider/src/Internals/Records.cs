@@ -6,8 +6,9 @@ namespace GoogleCalendarProvider {
 	/// <summary>
 	/// One record of named values: a request's settings, a decoded response row or an output row.
 	/// Names are matched without regard to case. The record is kept as a column map (name to index)
-	/// and a list of values; a name written with a trailing '#' adds one more value to that name,
-	/// so one name can hold several values (read back by index).
+	/// and a list of values; the rows of one result share their column map, so a name has the same
+	/// index in each. A name written with a trailing '#' adds one more value to that name, so one
+	/// name can hold several values (read back by index).
 	/// </summary>
 	internal class HttpHeaderSet {
 		private ObjectDictionary columnMap = new ObjectDictionary();
@@ -51,9 +52,11 @@ namespace GoogleCalendarProvider {
 			}
 			int index = IndexOf(name);
 			if (index < 0) {
-				columnMap[Key(name)] = values.Count;
-				values.Add(value);
-			} else {
+				index = columnMap.Count;
+				columnMap[Key(name)] = index;
+			}
+			{
+				while (values.Count <= index) values.Add(null);
 				values[index] = value;
 			}
 		}

@@ -9,6 +9,7 @@ using System.Globalization;
 using System.IO;
 using System.Security;
 using GoogleCalendarProvider;
+using Statement = GoogleCalendarProvider.Statement;
 
 namespace System.Data.CData.GoogleCalendar {
   /// <summary>

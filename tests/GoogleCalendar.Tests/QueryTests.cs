@@ -1,0 +1,59 @@
+using System.Collections.Generic;
+using System.Data;
+using System.Data.CData.GoogleCalendar;
+using System.Linq;
+using EvdeFen.Sql;
+using GoogleCalendarProvider;
+using Statement = GoogleCalendarProvider.Statement;
+using Xunit;
+
+namespace GoogleCalendar.Tests
+{
+    public class QueryTests
+    {
+        private const string CalendarList =
+            "{\"items\":[{\"id\":\"work@example.com\",\"summary\":\"Work\"}]}";
+
+        private const string Events =
+            "{\"kind\":\"calendar#events\",\"items\":[" +
+            "{\"id\":\"e1\",\"summary\":\"Planning\",\"start\":{\"dateTime\":\"2019-01-02T09:00:00Z\"},\"end\":{\"dateTime\":\"2019-01-02T10:00:00Z\"}," +
+            "\"attendees\":[{\"email\":\"a@example.com\"},{\"email\":\"b@example.com\"}]}," +
+            "{\"id\":\"e2\",\"summary\":\"Holiday\",\"start\":{\"date\":\"2019-01-03\"},\"end\":{\"date\":\"2019-01-04\"}}]}";
+
+        /// <summary>
+        /// A query the way the add-in reads a calendar, run on the provider's native connection
+        /// and statement (the public command first runs the licence check, which accepts no key
+        /// here), against the local service reached as the proxy.
+        /// </summary>
+        [Fact]
+        public void SelectFromACalendarBecomesTheEventsRequestAndItsRows()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthAccessToken"] = "test-token";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
+                    "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
+
+                DataTable table = new DataTable();
+                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+
+                string events = server.Requests.Last();
+                Assert.StartsWith("GET /calendar/v3/calendars/work%40example.com/events?", events);
+                Assert.Contains("singleEvents=true", events);
+                Assert.Contains("timeMin=2019-01-01T00", events);
+                Assert.Equal(new[] { "Planning", "Holiday" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
+                Assert.Equal(new System.DateTime(2019, 1, 2, 9, 0, 0, System.DateTimeKind.Utc).ToLocalTime(), (System.DateTime)table.Rows[0]["StartDateTime"]);
+                Assert.Equal("a@example.com,b@example.com", table.Rows[0]["AttendeesEmails"]);
+                Assert.Equal(new System.DateTime(2019, 1, 3), (System.DateTime)table.Rows[1]["StartDate"]);
+            }
+        }
+    }
+}
