@@ -177,6 +177,46 @@ namespace EvdeFen.Sql.Tests
             Assert.Equal(2, alter.GetColumnDefinitions().Size());
         }
 
+        [Fact]
+        public void CachingAndReplicationStatements()
+        {
+            SqlParser replicate = ParseOk("REPLICATE [Copy] SELECT * FROM Items WHERE Modified > '2024-01-01'");
+            Assert.Equal(StatementType.REPLICATE, replicate.GetStatementType());
+            Assert.Equal("Copy", replicate.GetReplicate().GetTableName());
+            Assert.Equal("Items", replicate.GetReplicate().GetSelect().GetTableName());
+            Assert.Equal("Lists", ParseOk("REPLICATE Lists").GetReplicate().GetSelect().GetTableName());
+
+            SqlParser deleted = ParseOk("GETDELETED FROM Items WHERE Id > 3");
+            Assert.Equal(StatementType.GETDELETED, deleted.GetStatementType());
+            Assert.Equal("GETDELETED FROM [Items] WHERE [Id] > 3", deleted.GetStatement().ToString());
+
+            SqlCacheStatement cache = ParseOk("CACHE Cached WITH TRUNCATE, AUTOCOMMIT = FALSE SELECT * FROM Lists").GetCache();
+            Assert.Equal("Cached", cache.GetTableName());
+            Assert.True(cache.IsTruncate());
+            Assert.False(cache.GetAutoCommit());
+            Assert.Equal("Lists", cache.GetCacheStatement().GetTableName());
+            Assert.IsType<SqlGetDeletedStatement>(ParseOk("CACHE GETDELETED FROM Items").GetCache().GetCacheStatement());
+            SqlCacheStatement open = ParseOk("CACHE OPEN TRANSACTION 'tx1'").GetCache();
+            Assert.True(open.IsOpenTransaction());
+            Assert.Equal("tx1", open.GetTransactionId());
+            Assert.NotNull(SqlParser.Parse("CACHE t WITH NOSUCHOPTION SELECT * FROM t").failedParseException);
+
+            SqlParser into = ParseOk("SELECT a, b INTO [db].[t2] FROM t WHERE a = 1");
+            Assert.Equal(StatementType.SELECTINTO, into.GetStatementType());
+            Assert.Equal("t2", into.GetSelectInto().GetSelectIntoTable().GetName());
+            Assert.Equal("SELECT [a], [b] INTO [db].[t2] FROM [t] WHERE [a] = 1", into.GetStatement().ToString());
+        }
+
+        [Fact]
+        public void WindowFunctionKeepsItsOverClause()
+        {
+            SqlFormulaColumn sum = Assert.IsType<SqlFormulaColumn>(ParseOk("SELECT SUM(x) OVER (PARTITION BY g ORDER BY d ROWS UNBOUNDED PRECEDING) FROM t").GetSelect().GetColumns().Get(0));
+            Assert.Equal(1, sum.GetOverClause().GetPartitionClause().Size());
+            Assert.Equal(1, sum.GetOverClause().GetOrderClause().Size());
+            Assert.Equal("ROWS UNBOUNDED PRECEDING", sum.GetOverClause().GetFrameClause());
+            Assert.Equal("SUM([x]) OVER (PARTITION BY [g] ORDER BY [d] ROWS UNBOUNDED PRECEDING)", sum.ToString());
+        }
+
         [Theory]
         [InlineData("SELEC * FROM t")]
         [InlineData("SELECT * FROM t WHERE")]

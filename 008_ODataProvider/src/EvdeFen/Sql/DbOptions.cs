@@ -156,6 +156,7 @@ namespace EvdeFen.Sql
         HiddenColumns,
         InitiateReplicateKeyFieldName,
         IteratorOptimizations,
-        ResultSetPolicyDesired
+        ResultSetPolicyDesired,
+        CatalogViewsToShow
     }
 }

@@ -170,6 +170,12 @@ namespace EvdeFen.Sql
             return _statement as SqlSelectIntoStatement;
         }
 
+        /// <summary>The XML statement a dialect read, or null.</summary>
+        public SqlXmlStatement GetXml()
+        {
+            return _statement as SqlXmlStatement;
+        }
+
         public SqlCreateTableStatement GetCreateTable()
         {
             return _statement as SqlCreateTableStatement;
