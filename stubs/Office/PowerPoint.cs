@@ -214,6 +214,12 @@ namespace Microsoft.Office.Interop.PowerPoint
 
         public void SaveAs(string FileName, PpSaveAsFileType FileFormat = PpSaveAsFileType.ppSaveAsDefault, MsoTriState EmbedTrueTypeFonts = MsoTriState.msoFalse)
         {
+            if (!IsPresentationFormat(FileFormat))
+            {
+                // An export (PDF, pictures, video): the stand-in renders nothing and writes its own format.
+                PresentationFile.Write(this, System.IO.Path.GetFullPath(FileName));
+                return;
+            }
             if (Application.OnBeforeSave(this)) return;
             string full = System.IO.Path.GetFullPath(FileName);
             PresentationFile.Write(this, full);
@@ -221,6 +227,11 @@ namespace Microsoft.Office.Interop.PowerPoint
             Path = System.IO.Path.GetDirectoryName(full);
             Saved = MsoTriState.msoTrue;
             Application.OnSave(this);
+        }
+
+        private static bool IsPresentationFormat(PpSaveAsFileType f)
+        {
+            return f == PpSaveAsFileType.ppSaveAsDefault || f == PpSaveAsFileType.ppSaveAsPresentation || f == PpSaveAsFileType.ppSaveAsShow || f == PpSaveAsFileType.ppSaveAsOpenXMLPresentation;
         }
 
         public void SaveCopyAs(string FileName, PpSaveAsFileType FileFormat = PpSaveAsFileType.ppSaveAsDefault, MsoTriState EmbedTrueTypeFonts = MsoTriState.msoFalse)
