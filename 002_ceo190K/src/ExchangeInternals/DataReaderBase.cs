@@ -3,9 +3,10 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
 using System.Globalization;
+using ceo190K;
 using EvdeFen.Sql;
 
-namespace ceo190K
+namespace EvdeFen.ADO.NET.Exchange
 {
     /// <summary>
     /// The base of the provider's data reader, over an engine result set (the reader of 003's
@@ -900,4 +901,36 @@ namespace ceo190K
             return table;
         }
     }
+}
+
+namespace EvdeFen.ADO.NET.Exchange {
+	/// <summary>A decimal value with its scale and precision, as the data reader returns it.</summary>
+	public sealed class BigDecimal {
+		internal readonly decimal Value;
+
+		public BigDecimal(decimal value) {
+			Value = value;
+		}
+
+		public int getScale() {
+			return (decimal.GetBits(Value)[3] >> 16) & 0xFF;
+		}
+
+		public int getPrecision() {
+			string digits = decimal.Truncate(Math.Abs(Value)).ToString(System.Globalization.CultureInfo.InvariantCulture).TrimStart('0');
+			return Math.Max(digits.Length, 1) + getScale() - (digits.Length == 0 ? 1 : 0);
+		}
+
+		public bool isPositive() {
+			return Value > 0;
+		}
+
+		public string toString() {
+			return Value.ToString(System.Globalization.CultureInfo.InvariantCulture);
+		}
+
+		public override string ToString() {
+			return toString();
+		}
+	}
 }

@@ -410,7 +410,7 @@ namespace System.Data.CData.Exchange {
 			w = new Nu(bEd.s);
 			w.S(avo);
 		}
-		internal void o() {
+		internal override void o() {
 			// Runs at most once per instance. If the constructor already accepted an OEM key or an
 			// explicit key, rtk_pass is set and nothing here runs.
 			if (!rtk_pass)
