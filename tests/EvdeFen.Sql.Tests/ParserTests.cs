@@ -207,6 +207,18 @@ namespace EvdeFen.Sql.Tests
             Assert.Equal("SELECT [a], [b] INTO [db].[t2] FROM [t] WHERE [a] = 1", into.GetStatement().ToString());
         }
 
+        [Theory]
+        [InlineData("KILL 'q1'", StatementType.KILL, "KILL 'q1'")]
+        [InlineData("RESET SCHEMA CACHE", StatementType.RESET, "RESET SCHEMA CACHE")]
+        [InlineData("COMMIT", StatementType.COMMIT, "COMMIT")]
+        [InlineData("SELECT * FROM t WHERE a <> N'x'", StatementType.SELECT, "SELECT * FROM [t] WHERE [a] <> 'x'")]
+        public void ControlStatementsAndLiterals(string sql, StatementType type, string rebuilt)
+        {
+            SqlParser parser = ParseOk(sql);
+            Assert.Equal(type, parser.GetStatementType());
+            Assert.Equal(rebuilt, parser.GetStatement().ToString());
+        }
+
         [Fact]
         public void WindowFunctionKeepsItsOverClause()
         {

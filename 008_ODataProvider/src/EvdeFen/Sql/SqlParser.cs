@@ -88,6 +88,14 @@ namespace EvdeFen.Sql
                 return StatementType.CACHE;
             if (statement is SqlSelectIntoStatement)
                 return StatementType.SELECTINTO;
+            if (statement is SqlKillStatement)
+                return StatementType.KILL;
+            if (statement is SqlResetStatement)
+                return StatementType.RESET;
+            if (statement is SqlCommitStatement)
+                return StatementType.COMMIT;
+            if (statement is SqlXmlStatement)
+                return StatementType.XML;
             return StatementType.UNKNOWN;
         }
 
@@ -168,6 +176,16 @@ namespace EvdeFen.Sql
         public SqlSelectIntoStatement GetSelectInto()
         {
             return _statement as SqlSelectIntoStatement;
+        }
+
+        public SqlKillStatement GetKill()
+        {
+            return _statement as SqlKillStatement;
+        }
+
+        public SqlResetStatement GetReset()
+        {
+            return _statement as SqlResetStatement;
         }
 
         /// <summary>The XML statement a dialect read, or null.</summary>

@@ -114,6 +114,12 @@ namespace EvdeFen.Sql
                 WriteTableName(into, ((SqlSelectIntoStatement)statement).GetSelectIntoTable());
                 sb.Append(from < 0 ? query + into : query.Insert(from, into.ToString()));
             }
+            else if (statement is SqlKillStatement)
+                sb.Append("KILL '").Append((((SqlKillStatement)statement).GetQueryId() ?? "").Replace("'", "''")).Append('\'');
+            else if (statement is SqlResetStatement)
+                sb.Append(((SqlResetStatement)statement).GetResetSchemaCache() ? "RESET SCHEMA CACHE" : "RESET");
+            else if (statement is SqlCommitStatement)
+                sb.Append("COMMIT");
             else if (statement is SqlPassThroughStatement)
                 sb.Append(((SqlPassThroughStatement)statement).GetText());
             else

@@ -124,6 +124,27 @@ namespace EvdeFen.Sql
                 type = StatementType.CACHE;
                 return ReadCache();
             }
+            if (first.Equals("KILL"))
+            {
+                type = StatementType.KILL;
+                _tok.NextToken();
+                return new SqlKillStatement(_dialect, _tok.EOF() ? null : ReadName());
+            }
+            if (first.Equals("RESET"))
+            {
+                type = StatementType.RESET;
+                _tok.NextToken();
+                bool schemaCache = _tok.Accept("SCHEMA");
+                if (schemaCache)
+                    _tok.Expect("CACHE");
+                return new SqlResetStatement(_dialect, schemaCache);
+            }
+            if (first.Equals("COMMIT"))
+            {
+                type = StatementType.COMMIT;
+                _tok.NextToken();
+                return new SqlCommitStatement(_dialect);
+            }
             if (first.Equals("ALTER"))
             {
                 type = StatementType.ALTERTABLE;

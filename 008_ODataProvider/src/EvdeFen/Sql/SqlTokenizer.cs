@@ -191,6 +191,12 @@ namespace EvdeFen.Sql
             char c = _text[_pos];
             if (c == '\'')
                 return new SqlToken(TokenKind.Str, ReadQuoted('\'', '\''), true, start);
+            if ((c == 'N' || c == 'n') && Peek(1) == '\'')
+            {
+                // N'...' is a string literal in national characters.
+                _pos++;
+                return new SqlToken(TokenKind.Str, ReadQuoted('\'', '\''), true, start);
+            }
             if (c == '[')
                 return new SqlToken(TokenKind.Identifier, ReadQuoted('[', ']'), true, start);
             if (c == '"')
