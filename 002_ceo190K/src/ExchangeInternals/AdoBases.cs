@@ -26,6 +26,10 @@ namespace ceo190K {
 		internal bool Q() { return avu; }
 		internal void p(bool value) { avu = value; }
 		internal string I() { return R; }
+		/// <summary>The name without its '@' prefix.</summary>
+		internal string GetName() {
+			return !string.IsNullOrEmpty(R) && R.StartsWith("@") ? R.Substring(1) : R;
+		}
 		internal void o(string value) { R = value; }
 		internal string H() { return e; }
 		internal void T(string value) { e = value; }

@@ -12,7 +12,7 @@ namespace ceo190K {
 	/// set before opening (avo), the data connection (w) and the log and sync-transform handlers.
 	/// Open creates the data connection, runs the licence check (o) and opens it.
 	/// </summary>
-	public abstract class Wj : DbConnection {
+	public abstract class Wj : EvdeFen.ADO.NET.Exchange.BaseConnection {
 		/// <summary>Receives the provider's log lines.</summary>
 		public delegate void Ge(object sender, string message);
 
@@ -29,7 +29,6 @@ namespace ceo190K {
 		}
 
 		internal abstract DbConnectionStringBuilder ConnString { get; }
-		internal abstract Nb DataConnection { get; }
 		internal abstract void Initialize();
 		/// <summary>The licence check, run on every open.</summary>
 		internal abstract void o();
@@ -57,6 +56,16 @@ namespace ceo190K {
 			if (w != null) {
 				w.Close();
 			}
+		}
+
+		/// <summary>A statement of the engine on this connection.</summary>
+		internal Statement CreateStatement(int commandType, string commandText) {
+			return GetStatementFactory().CreateStatement(GetConnection(), commandType, commandText);
+		}
+
+		/// <summary>Commits the work of a command run in a transaction.</summary>
+		internal void Commit() {
+			DataConnection.CommitTransaction();
 		}
 
 		internal void CommitTransaction() {

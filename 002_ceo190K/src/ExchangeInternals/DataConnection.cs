@@ -236,4 +236,9 @@ namespace ceo190K {
 			}
 		}
 	}
+
+	/// <summary>The data connection the connection makes (for a framework named by bEd.s).</summary>
+	internal sealed class Nu : Nb {
+		public Nu(string framework) : base(framework) { }
+	}
 }

@@ -38,6 +38,18 @@ namespace ceo190K {
 				return ex.Message;
 			}
 		}
+		/// <summary>The licence state: its text (or why there is none) and the days left.</summary>
+		internal static tg Q() {
+			int status = 0;
+			int[] days = new int[1];
+			try {
+				string text = VerifyLicense(13, typeof(System.Data.CData.Exchange.ExchangeConnection), ref status, new string[1], days);
+				return new tg(text, days[0]);
+			}
+			catch (Exception ex) {
+				return new tg(ex.Message, -1);
+			}
+		}
 		/// <summary>The masked serial number of the installed licence.</summary>
 		internal static string D(object a, object b, object c) {
 			string[] serial = new string[1];

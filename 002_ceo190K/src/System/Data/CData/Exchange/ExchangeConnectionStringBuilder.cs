@@ -68,7 +68,7 @@ namespace System.Data.CData.Exchange {
                     string key = prop.ToLowerInvariant();
                     object value;
                     if (ShouldSerialize(key) && TryGetValue(key, out value)) {
-                        CL.Append(connectionString, key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
+                        CL.Append(connectionString, key, value == null ? null : System.Convert.ToString(value, CultureInfo.InvariantCulture));
                     }
                 }
                 foreach (string key in undocumentedNames) {
@@ -156,7 +156,7 @@ namespace System.Data.CData.Exchange {
             }
             key = regex.Replace(key, String.Empty).ToLowerInvariant();
             if (undocumentedNames.Contains(key) || key.StartsWith("_persist_")) {
-                UndocumentedProperties[key] = Convert.ToString(value, CultureInfo.InvariantCulture);
+                UndocumentedProperties[key] = System.Convert.ToString(value, CultureInfo.InvariantCulture);
                 return true;
             }
             return false;
@@ -182,16 +182,16 @@ namespace System.Data.CData.Exchange {
             if (values.TryGetValue(name, out value)) {
                 return value;
             }
-            return Convert(table[name], table[name][DefaultCell]);
+            return ToTyped(table[name], table[name][DefaultCell]);
         }
 
         private void Set(string name, object value) {
             string[] row = table[name];
-            values[name] = Convert(row, value);
+            values[name] = ToTyped(row, value);
             base[row[DisplayCell]] = (value != null) ? System.Convert.ToString(value, CultureInfo.InvariantCulture) : null;
         }
 
-        private static object Convert(string[] row, object value) {
+        private static object ToTyped(string[] row, object value) {
             if (row[TypeCell] == "bool") {
                 return value is bool ? value : (object)(value != null && System.Convert.ToBoolean(value, CultureInfo.InvariantCulture));
             }
