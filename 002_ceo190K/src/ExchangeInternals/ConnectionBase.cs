@@ -12,7 +12,7 @@ namespace ceo190K {
 	/// set before opening (avo), the data connection (w) and the log and sync-transform handlers.
 	/// Open creates the data connection, runs the licence check (o) and opens it.
 	/// </summary>
-	public abstract class Wj : EvdeFen.ADO.NET.Exchange.BaseConnection {
+	public abstract partial class Wj : EvdeFen.ADO.NET.Exchange.BaseConnection {
 		/// <summary>Receives the provider's log lines.</summary>
 		public delegate void Ge(object sender, string message);
 

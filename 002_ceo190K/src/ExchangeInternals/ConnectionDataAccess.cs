@@ -1,0 +1,14 @@
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	public abstract partial class Wj {
+		/// <summary>
+		/// The data access the engine runs this connection's statements through: the part's chain
+		/// (gVj.m), with the enhanced-SQL layers when SupportEnhancedSQL is on.
+		/// </summary>
+		internal override IDataAccess GetDataAccess() {
+			DataAccessOptions options = AL.tH(DataConnection.GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
+			return gVj.m(DataConnection, options);
+		}
+	}
+}
