@@ -175,6 +175,19 @@ namespace EvdeFen.Sql.Tests
             SqlAlterTableStatement alter = ParseOk("ALTER TABLE t DROP COLUMN (a, b)").GetAlterTable();
             Assert.Equal(SqlAlterOptions.DROP_COLUMN, alter.GetAlterOption());
             Assert.Equal(2, alter.GetColumnDefinitions().Size());
+
+            // Table synchronization builds ALTER TABLE from actions and runs the text it rebuilds to.
+            SqlAlterTableStatement rename = new SqlAlterTableStatement();
+            rename.SetTable(new SqlTable("Cache"));
+            rename.SetAlterTableAction(new ReNameColumnAction(new SqlGeneralColumn("Old"), new SqlGeneralColumn("New")));
+            SqlParser reparsed = ParseOk(SqlBuilder.CreateBuilder().Build(rename));
+            Assert.Equal(SqlAlterOptions.RENAME_COLUMN, reparsed.GetAlterTable().GetAlterOption());
+            Assert.Equal("New", reparsed.GetAlterTable().GetRenameTo().GetColumnName());
+            SqlCollection<SqlColumnDefinition> added = new SqlCollection<SqlColumnDefinition>();
+            added.Add(new SqlColumnDefinition { ColumnName = "Size", DataType = "int" });
+            SqlAlterTableStatement add = new SqlAlterTableStatement(false, new AddColumnAction(added, true, false));
+            add.SetTable(new SqlTable("Cache"));
+            Assert.Equal("ALTER TABLE [Cache] ADD COLUMN [Size] int", SqlBuilder.CreateBuilder("Sqlite").Build(add));
         }
 
         [Fact]

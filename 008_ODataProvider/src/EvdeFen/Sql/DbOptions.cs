@@ -157,6 +157,7 @@ namespace EvdeFen.Sql
         InitiateReplicateKeyFieldName,
         IteratorOptimizations,
         ResultSetPolicyDesired,
-        CatalogViewsToShow
+        CatalogViewsToShow,
+        UndocumentedProperties
     }
 }

@@ -7,7 +7,7 @@ namespace EvdeFen.Sql
     /// Holds one parsed ALTER TABLE statement: the action (add, drop or alter column), the column
     /// definitions it names, and which optional keywords were present.
     /// </summary>
-    public class SqlAlterTableStatement : SqlStatement
+    public partial class SqlAlterTableStatement : SqlStatement
     {
         private SqlAlterOptions _alterOption;
         private bool _hasIfExists = false;
@@ -90,6 +90,8 @@ namespace EvdeFen.Sql
             _hasIfNotExistsForColumn = raw._hasIfNotExistsForColumn;
             _hasColumnKeyword = raw._hasColumnKeyword;
             _hasIfExistsForColumn = raw._hasIfExistsForColumn;
+            _renameFrom = raw._renameFrom;
+            _renameTo = raw._renameTo;
             // The collection's own Clone is used rather than sharing the reference; a null
             // collection stays null.
             _columnDefinitions = raw._columnDefinitions == null ? null : (SqlCollection<SqlColumnDefinition>) raw._columnDefinitions.Clone();
@@ -183,9 +185,18 @@ namespace EvdeFen.Sql
                 SqlColumnDefinition columnDefinition = ParseHelper.ParseColumnDefinition(tokenizer);
                 _columnDefinitions.Add(columnDefinition);
             }
+            else if (keyword.Equals("RENAME"))
+            {
+                _alterOption = SqlAlterOptions.RENAME_COLUMN;
+                tokenizer.Next();
+                tokenizer.Expect("COLUMN");
+                _renameFrom = new SqlGeneralColumn(ParseHelper.ParseIdentifier(tokenizer)[2]);
+                tokenizer.Expect("TO");
+                _renameTo = new SqlGeneralColumn(ParseHelper.ParseIdentifier(tokenizer)[2]);
+            }
             else
             {
-                // Any action other than ADD, DROP or ALTER throws a tokenizer error.
+                // Any action other than ADD, DROP, ALTER or RENAME throws a tokenizer error.
                 throw tokenizer.Error(MessageFormatter2.Format("Unrecognized keyword: {0}", keyword.Text));
             }
         }

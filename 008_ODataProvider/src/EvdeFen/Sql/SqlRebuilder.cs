@@ -437,6 +437,11 @@ namespace EvdeFen.Sql
             if (alter.HasIfExists())
                 sb.Append("IF EXISTS ");
             WriteTableName(sb, alter.GetTable());
+            if (alter.GetAlterOption() == SqlAlterOptions.RENAME_COLUMN)
+            {
+                sb.Append(" RENAME COLUMN ").Append(Quote(alter.GetRenameFrom().GetColumnName())).Append(" TO ").Append(Quote(alter.GetRenameTo().GetColumnName()));
+                return;
+            }
             SqlCollection<SqlColumnDefinition> definitions = alter.GetColumnDefinitions();
             for (int i = 0; i < definitions.Size(); i++)
             {
@@ -444,14 +449,16 @@ namespace EvdeFen.Sql
                 switch (alter.GetAlterOption())
                 {
                     case SqlAlterOptions.DROP_COLUMN:
-                        sb.Append("DROP COLUMN ").Append(Quote(definitions.Get(i).ColumnName));
+                        sb.Append(alter.HasIfExistsForColumn() ? "DROP COLUMN IF EXISTS " : "DROP COLUMN ").Append(Quote(definitions.Get(i).ColumnName));
                         break;
                     case SqlAlterOptions.ALTER_COLUMN:
                         sb.Append("ALTER COLUMN ");
                         WriteColumnDefinition(sb, definitions.Get(i));
                         break;
                     default:
-                        sb.Append("ADD ");
+                        sb.Append(alter.HasColumnKeyword() ? "ADD COLUMN " : "ADD ");
+                        if (alter.HasIfNotExistsForColumn())
+                            sb.Append("IF NOT EXISTS ");
                         WriteColumnDefinition(sb, definitions.Get(i));
                         break;
                 }

@@ -1,0 +1,124 @@
+namespace EvdeFen.Sql
+{
+    /// <summary>What an ALTER TABLE built in code does: add, alter, drop or rename columns.</summary>
+    public abstract class AlterTableAction
+    {
+        internal abstract void ApplyTo(SqlAlterTableStatement statement);
+    }
+
+    /// <summary>ADD [COLUMN] [IF NOT EXISTS] definitions.</summary>
+    public class AddColumnAction : AlterTableAction
+    {
+        private readonly SqlCollection<SqlColumnDefinition> _columns;
+        private readonly bool _hasColumnKeyword;
+        private readonly bool _ifNotExists;
+
+        public AddColumnAction(SqlCollection<SqlColumnDefinition> columns, bool hasColumnKeyword, bool ifNotExists)
+        {
+            _columns = columns;
+            _hasColumnKeyword = hasColumnKeyword;
+            _ifNotExists = ifNotExists;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(SqlAlterOptions.ADD_COLUMN, _columns, _hasColumnKeyword, _ifNotExists, false, null, null);
+        }
+    }
+
+    /// <summary>ALTER COLUMN definition.</summary>
+    public class AlterColumnAction : AlterTableAction
+    {
+        private readonly SqlCollection<SqlColumnDefinition> _columns;
+
+        public AlterColumnAction(SqlCollection<SqlColumnDefinition> columns)
+        {
+            _columns = columns;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(SqlAlterOptions.ALTER_COLUMN, _columns, true, false, false, null, null);
+        }
+    }
+
+    /// <summary>DROP COLUMN [IF EXISTS] names.</summary>
+    public class DropColumnAction : AlterTableAction
+    {
+        private readonly SqlCollection<SqlColumnDefinition> _columns;
+        private readonly bool _ifExists;
+
+        public DropColumnAction(SqlCollection<SqlColumnDefinition> columns, bool ifExists)
+        {
+            _columns = columns;
+            _ifExists = ifExists;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(SqlAlterOptions.DROP_COLUMN, _columns, true, false, _ifExists, null, null);
+        }
+    }
+
+    /// <summary>RENAME COLUMN old TO new.</summary>
+    public class ReNameColumnAction : AlterTableAction
+    {
+        private readonly SqlColumn _oldColumn;
+        private readonly SqlColumn _newColumn;
+
+        public ReNameColumnAction(SqlColumn oldColumn, SqlColumn newColumn)
+        {
+            _oldColumn = oldColumn;
+            _newColumn = newColumn;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(SqlAlterOptions.RENAME_COLUMN, new SqlCollection<SqlColumnDefinition>(), true, false, false, _oldColumn, _newColumn);
+        }
+    }
+
+    /// <summary>The ALTER TABLE statement as code builds it, from an action.</summary>
+    public partial class SqlAlterTableStatement
+    {
+        private SqlColumn _renameFrom;
+        private SqlColumn _renameTo;
+
+        public SqlAlterTableStatement() : base(null)
+        {
+        }
+
+        public SqlAlterTableStatement(bool hasIfExists, AlterTableAction action) : base(null)
+        {
+            _hasIfExists = hasIfExists;
+            SetAlterTableAction(action);
+        }
+
+        public void SetAlterTableAction(AlterTableAction action)
+        {
+            action.ApplyTo(this);
+        }
+
+        /// <summary>The column a RENAME COLUMN renames, and its new name.</summary>
+        public SqlColumn GetRenameFrom()
+        {
+            return _renameFrom;
+        }
+
+        public SqlColumn GetRenameTo()
+        {
+            return _renameTo;
+        }
+
+        internal void SetAction(SqlAlterOptions option, SqlCollection<SqlColumnDefinition> columns, bool hasColumnKeyword, bool ifNotExists, bool ifExists, SqlColumn renameFrom, SqlColumn renameTo)
+        {
+            _alterOption = option;
+            _columnDefinitions = columns;
+            _hasColumnKeyword = hasColumnKeyword;
+            _hasIfNotExistsForColumn = ifNotExists;
+            _hasIfExistsForColumn = ifExists;
+            _renameFrom = renameFrom;
+            _renameTo = renameTo;
+        }
+    }
+}
