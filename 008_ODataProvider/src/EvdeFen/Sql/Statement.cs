@@ -246,6 +246,9 @@ namespace EvdeFen.Sql
     /// </summary>
     public abstract class DbCommandBase : DbCommand
     {
+        /// <summary>The reader the command returned last, closed before the next one opens.</summary>
+        protected DbDataReader Reader { get; set; }
+
         internal abstract SqlParser GetSqlParser(string commandText);
 
         internal abstract QueryParameterCollection DeriveParameters();
