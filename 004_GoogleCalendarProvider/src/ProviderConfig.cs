@@ -29,6 +29,7 @@ namespace GoogleCalendarProvider {
       CommandTypes.Add("MELMETRO.GOOGLECALENDARADOOPS.LISTTABLES", typeof(CalendarListOperation));
       CommandTypes.Add("MELMETRO.GOOGLECALENDARADOOPS.LISTTABLECOLUMNS", typeof(EventSchemaOperation));
       CommandTypes.Add("MELMETRO.GOOGLECALENDARADOOPS.TESTCONNECTION", typeof(ColorsListCommand));
+      CommandTypes.Add("MELMETRO.GOOGLECALENDARADOOPS.CREATESCHEMA", typeof(CreateSchemaProcedure));
     }
 
     /// <summary>

@@ -37,29 +37,5 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new[] { "work@example.com", "team@example.com", "home@example.com" }, context.getRows().Select(r => r.getValue("calendarid")).ToArray());
             }
         }
-    
-        [Fact]
-        public void RefreshOAuthAccessTokenPostsTheRefreshTokenAndReturnsTheNewToken()
-        {
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target == "/o/oauth2/token" ? "{\"access_token\":\"new-token\",\"expires_in\":3599,\"token_type\":\"Bearer\"}" : null))
-            {
-                HttpHeaderSet settings = Settings(server);
-                settings.setValue("Operation", "googleauthGetOAuthAccessToken");
-                settings.setValue("grant_type", "REFRESH");
-                settings.setValue("OAuthRefreshToken", "refresh-1");
-                settings.setValue("OAuthClientId", "client-1");
-                settings.setValue("OAuthClientSecret", "secret-1");
-                HttpClientHelper context = new HttpClientHelper(settings);
-
-                new OAuthOperation().Execute(context);
-
-                Assert.Equal(new[] { "POST /o/oauth2/token" }, server.Requests.ToArray());
-                Assert.Equal("refresh_token=refresh-1&grant_type=refresh_token&client_id=client-1&client_secret=secret-1", server.Bodies[0]);
-                HttpHeaderSet row = Assert.Single(context.getRows());
-                Assert.Equal("new-token", row.getValue("OAuthAccessToken"));
-                Assert.Equal("3599", row.getValue("ExpiresIn"));
-            }
-        }
     }
 }

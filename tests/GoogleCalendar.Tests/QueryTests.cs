@@ -55,5 +55,38 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new System.DateTime(2019, 1, 3), (System.DateTime)table.Rows[1]["StartDate"]);
             }
         }
+
+        /// <summary>
+        /// The RefreshOAuthAccessToken procedure, run as the add-in would through EXEC: its script
+        /// sets grant_type REFRESH and calls the OAuth operation, which posts the refresh token with
+        /// the client settings and returns the new access token.
+        /// </summary>
+        [Fact]
+        public void RefreshOAuthAccessTokenProcedurePostsTheRefreshTokenAndReturnsTheNewToken()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/o/oauth2/token" ? "{\"access_token\":\"new-token\",\"expires_in\":3599,\"token_type\":\"Bearer\"}" : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthClientId"] = "client-1";
+                settings["OAuthClientSecret"] = "secret-1";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
+                    "EXEC RefreshOAuthAccessToken OAuthRefreshToken='refresh-1'");
+
+                DataTable table = new DataTable();
+                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "RefreshOAuthAccessToken", 0));
+
+                Assert.Equal(new[] { "POST /o/oauth2/token" }, server.Requests.ToArray());
+                Assert.Equal("refresh_token=refresh-1&grant_type=refresh_token&client_id=client-1&client_secret=secret-1", server.Bodies[0]);
+                DataRow row = Assert.Single(table.Rows.Cast<DataRow>());
+                Assert.Equal("new-token", row["OAuthAccessToken"]);
+                Assert.Equal("3599", row["ExpiresIn"]);
+            }
+        }
     }
 }

@@ -95,8 +95,61 @@ namespace GoogleCalendarProvider {
 			return columns.ToArray();
 		}
 
+		/// <summary>
+		/// The procedures of the schema scripts (*.MIROREL, but the system ones) and the registered
+		/// CreateSchema procedure.
+		/// </summary>
+		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
+			List<SpInfo> result = new List<SpInfo>();
+			ProviderSchema scripts = ProviderSchema.Default();
+			foreach (string name in scripts.GetScripts()) {
+				if (!name.EndsWith(".MIROREL") || name.StartsWith("SYS_")) continue;
+				Match info = Regex.Match(scripts.GetScript(name), "<mirorel:info\\s+title=\"([^\"]*)\"\\s+description=\"([^\"]*)\"");
+				result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), info.Groups[1].Value, "PROCEDURE", info.Groups[2].Value, null));
+			}
+			result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), "CreateSchema", "PROCEDURE", "Creates a schema file for the specified table.", null));
+			result.RemoveAll(p => procedure != null && !ConnectionStringUtil.WJ(p.GetProcedureName(), procedure));
+			result.AddRange(base.GetProcedures(catalog, schema, procedure));
+			return result.ToArray();
+		}
+
+		/// <summary>
+		/// EXEC of a procedure: a script procedure sets the values its script sets (mirorel:set) and
+		/// runs the operation its script calls (googlecalendarado&lt;Operation&gt;); CreateSchema runs its
+		/// registered operation. The inputs are the connection's settings and the EXEC's named values;
+		/// the rows the operation makes are the result.
+		/// </summary>
+		private IResultSet ExecuteProcedure(SqlParser parser, QueryParameterCollection parameters) {
+			SqlExecStatement exec = parser.GetExec();
+			string name = exec.GetSPName();
+			HttpHeaderSet input = NewInput();
+			if (exec.GetColumns() != null) {
+				foreach (SqlColumn column in exec.GetColumns()) {
+					SqlCriteria named = column.GetValueExpr() as SqlCriteria;
+					if (named != null && named.GetLeft() is SqlGeneralColumn && named.GetRight() is SqlValueExpression)
+						input.setValue(((SqlGeneralColumn)named.GetLeft()).GetColumnName(), ((SqlValueExpression)named.GetRight()).Evaluate().GetValueAsString(null));
+					else if (!column.IsValueNull())
+						input.setValue(column.GetColumnName(), column.EvaluateValue().GetValueAsString(""));
+				}
+			}
+			if (parameters != null) foreach (QueryParameter p in parameters) input.setValue(p.GetName().TrimStart('@'), p.GetValueAsString());
+			string operation = name.ToUpperInvariant();
+			string script = ProviderSchema.Default().GetScript(name + ".MIROREL");
+			if (script != null) {
+				foreach (Match set in Regex.Matches(script, "<mirorel:set\\s+attr=\"([^\"]*)\"\\s+value=\"([^\"]*)\"")) input.setValue(set.Groups[1].Value, set.Groups[2].Value);
+				operation = Regex.Match(script, "<mirorel:call\\s+op=\"googlecalendarado([^\"]*)\"").Groups[1].Value.ToUpperInvariant();
+			}
+			SimpleList<HttpHeaderSet> rows = Run(operation, input, null);
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (HttpHeaderSet row in rows)
+				foreach (string column in row.getNames())
+					if (!columns.Exists(c => ConnectionStringUtil.WJ(c.GetColumnName(), column))) columns.Add(new ColumnInfo(column, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+			return new ResultSetWriter(rows, null, Native, new ColumnInfoCollection(columns.ToArray()));
+		}
+
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
+			if (parser.GetExec() != null) return ExecuteProcedure(parser, parameters);
 			SqlStatement statement = parser.GetStatement();
 			string tableName = statement == null ? null : statement.GetTableName();
 			if (tableName == null || IsSystemTable(tableName)) return base.ExecuteQuery(query, parameters, behavior);
