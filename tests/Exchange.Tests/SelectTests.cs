@@ -39,6 +39,10 @@ namespace Exchange.Tests {
 
 		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
 		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId) {
+			return Run(procedure, ews, sql, itemId, new IrX());
+		}
+
+		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId, IrX inputs) {
 			Nb connection = new Nb();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
@@ -49,6 +53,7 @@ namespace Exchange.Tests {
 			if (itemId != null) {
 				input.yh("ItemId", itemId);
 			}
+			AL.OW(inputs, input, true);
 			IKd context = new IKd(input);
 			context.Put("connection", connection);
 			context.Put("query", sql == null ? null : SqlParser.Parse(sql));
@@ -156,6 +161,29 @@ namespace Exchange.Tests {
 			using (LocalEws ews = new LocalEws(request => fault)) {
 				Exception error = Assert.ThrowsAny<Exception>(() => Run(new gIX(), ews, null, null));
 				Assert.Contains("The specified object was not found in the store.", error.Message);
+			}
+		}
+
+		[Fact]
+		public void ExecuteOperationRunsTheNamedOperationAndReturnsItsOutputs() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				if (request.Contains("<m:GetFolder")) {
+					return Reply("GetFolder", "<m:Folders><t:Folder><t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/></t:Folder></m:Folders>");
+				}
+				return Reply("UpdateFolder", "<m:Folders><t:Folder><t:FolderId Id=\"F1\" ChangeKey=\"CKG\"/></t:Folder></m:Folders>");
+			})) {
+				IrX inputs = new IrX();
+				inputs.yh("operationname", "ewsUpdateFolder");
+				inputs.yh("FolderId", "F1");
+				IrX[] rows = Run(new gIN(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
+
+				Assert.Contains("<m:UpdateFolder", requests[1]);
+				Assert.Contains("<t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/>", requests[1]);
+				Assert.Contains("FieldURI=\"folder:DisplayName\"", requests[1]);
+				Assert.Contains("<t:Folder><t:DisplayName>Archive 2</t:DisplayName></t:Folder>", requests[1]);
+				Assert.Equal("CKG", rows[0].nX("ChangeKey"));
 			}
 		}
 	}
