@@ -162,19 +162,32 @@ namespace GoogleCalendarProvider {
 			objects["query"] = parser;
 			objects["table"] = table;
 			objects["columns"] = columns;
-			string operation;
+			string operation, method;
 			switch (parser.GetStatementType()) {
-				case StatementType.SELECT: operation = "SELECT"; break;
-				case StatementType.INSERT: operation = "INSERT"; break;
-				case StatementType.UPDATE: operation = "UPDATE"; break;
-				case StatementType.DELETE: operation = "DELETE"; break;
+				case StatementType.SELECT: operation = "SELECT"; method = "GET"; break;
+				case StatementType.INSERT: operation = "INSERT"; method = "POST"; break;
+				case StatementType.UPDATE: operation = "UPDATE"; method = "MERGE"; break;
+				case StatementType.DELETE: operation = "DELETE"; method = "DELETE"; break;
 				default: throw new KeywordException("ExecutionException", MessageFormatter2.D("The statement is not supported: {0}", parser.GetOriginal()));
 			}
+			ApplyScriptSettings(input, ProviderSchema.Default().GetScript(table.GetTableName() + ".RSD"), method);
 			SimpleList<HttpHeaderSet> rows = Run(operation, input, objects);
 			if (operation == "SELECT") return new ResultSetWriter(rows, parser.GetSelect(), Native, columns);
 			int affected = 0;
 			foreach (HttpHeaderSet row in rows) affected = Math.Max(affected, ConnectionStringUtil.WM(row.getValue("@affectedrows"), 0));
 			return new ResultSetWriter(new SimpleList<HttpHeaderSet>(), null, Native, columns, affected);
+		}
+
+		/// <summary>
+		/// The values a table's script sets (mirorel:set) for the operation: those outside the
+		/// method blocks and those in the block of the statement's method (GET, POST, MERGE, DELETE).
+		/// </summary>
+		private static void ApplyScriptSettings(HttpHeaderSet input, string script, string method) {
+			if (script == null) return;
+			string kept = Regex.Replace(script, "<mirorel:script method=\"(\\w+)\">(.*?)</mirorel:script>",
+				m => m.Groups[1].Value == method ? m.Groups[2].Value : "", RegexOptions.Singleline);
+			foreach (Match set in Regex.Matches(kept, "<mirorel:set\\s+attr=\"([^\"]*)\"\\s+value=\"([^\"]*)\""))
+				input.setValue(set.Groups[1].Value, set.Groups[2].Value);
 		}
 
 		/// <summary>The connection's settings as an operation's input.</summary>
