@@ -186,5 +186,29 @@ namespace Exchange.Tests {
 				Assert.Equal("CKG", rows[0].nX("ChangeKey"));
 			}
 		}
+
+		[Fact]
+		public void InsertingAnAttendeeWritesTheWholeListBack() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				if (request.Contains("<m:GetItem")) {
+					return Reply("GetItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:RequiredAttendees><t:Attendee><t:Mailbox><t:Name>Ann</t:Name><t:EmailAddress>ann@example.test</t:EmailAddress></t:Mailbox></t:Attendee></t:RequiredAttendees></t:CalendarItem></m:Items>");
+				}
+				return Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
+			})) {
+				IrX inputs = new IrX();
+				inputs.yh("name", "Bob");
+				inputs.yh("emailaddress", "bob@example.test");
+				IrX[] rows = Run(new gIm(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
+
+				string update = requests[requests.Count - 1];
+				Assert.Contains("<m:UpdateItem", update);
+				Assert.Contains("<t:FieldURI FieldURI=\"calendar:RequiredAttendees\" />", update);
+				Assert.Contains("<t:EmailAddress>ann@example.test</t:EmailAddress>", update);
+				Assert.Contains("<t:EmailAddress>bob@example.test</t:EmailAddress>", update);
+				Assert.Equal("1", rows[0].nX("@affectedrows"));
+			}
+		}
 	}
 }

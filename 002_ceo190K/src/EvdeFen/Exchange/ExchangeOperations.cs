@@ -279,7 +279,10 @@ namespace ceo190K
             oHelper.yh("query:table", base.c);
             oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 			r.yh("url", _oRequest.nU("server"));
-			r.yh("foldername", base.c.ToLower());
+			// The attendee tables hold calendar items; GetItem and UpdateItem tell required from
+			// optional attendees by the table name.
+			r.yh("foldername", "calendar");
+			r.yh("tablename", base.c);
 			r.yh("itemid", _oRequest.nU("ItemId"));
 			r.yh("isAttendeesTable", "true");
 
