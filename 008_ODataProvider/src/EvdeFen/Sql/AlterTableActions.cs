@@ -4,11 +4,53 @@ namespace EvdeFen.Sql
     public abstract class AlterTableAction
     {
         internal abstract void ApplyTo(SqlAlterTableStatement statement);
+
+        public abstract SqlAlterOptions GetAlterOption();
+
+        public abstract SqlCollection<SqlColumnDefinition> GetColumnDefinitions();
+    }
+
+    /// <summary>The action of a parsed ALTER TABLE, read back from the statement.</summary>
+    internal sealed class ParsedAlterAction : AlterTableAction
+    {
+        private readonly SqlAlterOptions _option;
+        private readonly SqlCollection<SqlColumnDefinition> _columns;
+
+        public ParsedAlterAction(SqlAlterOptions option, SqlCollection<SqlColumnDefinition> columns)
+        {
+            _option = option;
+            _columns = columns;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(_option, _columns, true, false, false, null, null);
+        }
+
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return _option;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return _columns;
+        }
     }
 
     /// <summary>ADD [COLUMN] [IF NOT EXISTS] definitions.</summary>
     public class AddColumnAction : AlterTableAction
     {
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return SqlAlterOptions.ADD_COLUMN;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return _columns;
+        }
+
         private readonly SqlCollection<SqlColumnDefinition> _columns;
         private readonly bool _hasColumnKeyword;
         private readonly bool _ifNotExists;
@@ -29,6 +71,16 @@ namespace EvdeFen.Sql
     /// <summary>ALTER COLUMN definition.</summary>
     public class AlterColumnAction : AlterTableAction
     {
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return SqlAlterOptions.ALTER_COLUMN;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return _columns;
+        }
+
         private readonly SqlCollection<SqlColumnDefinition> _columns;
 
         public AlterColumnAction(SqlCollection<SqlColumnDefinition> columns)
@@ -45,6 +97,16 @@ namespace EvdeFen.Sql
     /// <summary>DROP COLUMN [IF EXISTS] names.</summary>
     public class DropColumnAction : AlterTableAction
     {
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return SqlAlterOptions.DROP_COLUMN;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return _columns;
+        }
+
         private readonly SqlCollection<SqlColumnDefinition> _columns;
         private readonly bool _ifExists;
 
@@ -63,6 +125,16 @@ namespace EvdeFen.Sql
     /// <summary>RENAME COLUMN old TO new.</summary>
     public class ReNameColumnAction : AlterTableAction
     {
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return SqlAlterOptions.RENAME_COLUMN;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return new SqlCollection<SqlColumnDefinition>();
+        }
+
         private readonly SqlColumn _oldColumn;
         private readonly SqlColumn _newColumn;
 
@@ -97,6 +169,12 @@ namespace EvdeFen.Sql
         public void SetAlterTableAction(AlterTableAction action)
         {
             action.ApplyTo(this);
+        }
+
+        /// <summary>What the statement does, as an action.</summary>
+        public AlterTableAction GetAlterTableAction()
+        {
+            return new ParsedAlterAction(_alterOption, _columnDefinitions);
         }
 
         /// <summary>The column a RENAME COLUMN renames, and its new name.</summary>

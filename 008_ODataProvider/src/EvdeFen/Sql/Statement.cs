@@ -13,8 +13,8 @@ namespace EvdeFen.Sql
         Utc
     }
 
-    /// <summary>The settings a connection keeps for its commands.</summary>
-    public class ConnectionSettings
+    /// <summary>The time zone settings a connection keeps for its commands.</summary>
+    public class TimeZoneSettings
     {
         public bool m_timeZoneAware;
     }
@@ -25,7 +25,7 @@ namespace EvdeFen.Sql
     /// </summary>
     public class Connection
     {
-        public ConnectionSettings m_settings = new ConnectionSettings();
+        public TimeZoneSettings m_settings = new TimeZoneSettings();
 
         protected IDataConnection dataConnection;
         protected IDataAccess dataAccess;
