@@ -1,0 +1,46 @@
+using ceo190K;
+using EvdeFen.Sql;
+using Xunit;
+
+namespace Exchange.Tests {
+	/// <summary>The WHERE of a Calendar query as the EWS restriction gId builds from it.</summary>
+	public class RestrictionTests {
+		private static string Restriction(string where, IrX view) {
+			SqlParser query = SqlParser.Parse("SELECT * FROM [Calendar] WHERE " + where);
+			CP columns = new CP(new Nb().GetColumns(null, null, "Calendar"));
+			return new gId(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
+		}
+
+		private const string Subject = "<t:FieldURI FieldURI=\"item:Subject\" />";
+
+		[Fact]
+		public void ComparisonsLikeInAndLogicBecomeRestrictionElements() {
+			IrX view = new IrX();
+			Assert.Equal("<t:Contains ContainmentMode=\"Prefixed\" ContainmentComparison=\"Exact\" >" + Subject + "<t:Constant Value=\"Lau\" /></t:Contains>", Restriction("Subject LIKE 'Lau%'", view));
+			Assert.Equal("<t:Contains ContainmentMode=\"Substring\" ContainmentComparison=\"Exact\" >" + Subject + "<t:Constant Value=\"aun\" /></t:Contains>", Restriction("Subject LIKE '%aun%'", view));
+			Assert.Equal("<t:Or><t:IsEqualTo>" + Subject + "<t:FieldURIOrConstant><t:Constant Value=\"A\" /></t:FieldURIOrConstant></t:IsEqualTo>" +
+				"<t:IsEqualTo>" + Subject + "<t:FieldURIOrConstant><t:Constant Value=\"B&amp;C\" /></t:FieldURIOrConstant></t:IsEqualTo></t:Or>", Restriction("Subject IN ('A', 'B&C')", view));
+			Assert.Equal("<t:And><t:IsNotEqualTo>" + Subject + "<t:FieldURIOrConstant><t:Constant Value=\"x\" /></t:FieldURIOrConstant></t:IsNotEqualTo>" +
+				"<t:IsGreaterThan><t:FieldURI FieldURI=\"item:ReminderMinutesBeforeStart\" /><t:FieldURIOrConstant><t:Constant Value=\"15\" /></t:FieldURIOrConstant></t:IsGreaterThan></t:And>",
+				Restriction("Subject <> 'x' AND ReminderMinutesBeforeStart > 15", view));
+			Assert.False(view.Has("UseCalendarView"));
+		}
+
+		[Fact]
+		public void StartAndEndBoundsBecomeTheCalendarViewAndRecurrenceStaysClientSide() {
+			IrX view = new IrX();
+			// With both bounds the second is left to the calendar view; dates go out in ISO form.
+			Assert.Equal("<t:IsGreaterThanOrEqualTo><t:FieldURI FieldURI=\"calendar:Start\" /><t:FieldURIOrConstant><t:Constant Value=\"2024-03-01T00:00:00Z\" /></t:FieldURIOrConstant></t:IsGreaterThanOrEqualTo>",
+				Restriction("[Start] >= '2024-03-01' AND [End] <= '2024-03-31'", view));
+			Assert.Equal("true", view.nX("UseCalendarView"));
+			Assert.Equal("2024-03-01", view.nX("CalendarStartValue"));
+			Assert.Equal("2024-03-31", view.nX("CalendarEndValue"));
+			Assert.Equal("", Restriction("IsRecurring = True", new IrX()));
+		}
+
+		[Fact]
+		public void ALeadingWildcardAloneIsRefused() {
+			Assert.ThrowsAny<System.Exception>(() => Restriction("Subject LIKE '%aun'", new IrX()));
+		}
+	}
+}
