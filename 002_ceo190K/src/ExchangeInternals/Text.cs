@@ -44,9 +44,6 @@ namespace ceo190K {
 	/// The part's string, number, file and item helpers, under the short names its callers use.
 	/// </summary>
 	internal static class AL {
-		/// <summary>Set when requests go through the platform's own HTTP client.</summary>
-		internal static bool platformHttpClient = false;
-
 		public static bool fM(string value) {
 			return value == null || value.Length == 0;
 		}
@@ -146,8 +143,10 @@ namespace ceo190K {
 		public static void k(IKd context, byte[] data, string path) {
 			File.WriteAllBytes(path, data);
 		}
+		/// <summary>Whether this runs on macOS, where requests go through the platform's HTTP client.</summary>
 		public static bool x() {
-			return platformHttpClient;
+			return Environment.OSVersion.Platform == PlatformID.MacOSX
+				|| (Environment.OSVersion.Platform == PlatformID.Unix && Directory.Exists("/System/Library/CoreServices"));
 		}
 		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
 		public static void mz(IKd context, object options) {
