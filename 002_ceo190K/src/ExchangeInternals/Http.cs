@@ -136,7 +136,26 @@ namespace ceo190K {
 				}
 				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
 			}
-			return Read(response);
+			string result = Read(response);
+			Record(method, payload, result);
+			return result;
+		}
+
+		/// <summary>
+		/// With TransferredRequest=On the request and the response are appended to the logfile of
+		/// the settings; with RecordToFile the response is written to that file.
+		/// </summary>
+		private void Record(string method, byte[] payload, string response) {
+			string value;
+			string logfile = settings.settings.nX("logfile");
+			if (!AL.fM(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.tS(value, "On")) {
+				File.AppendAllText(logfile, method + " " + settings.url + Environment.NewLine
+					+ (payload == null ? "" : Encoding.UTF8.GetString(payload) + Environment.NewLine)
+					+ statusCode + " " + responseContentType + Environment.NewLine + response + Environment.NewLine);
+			}
+			if (settings.config.TryGetValue("RecordToFile", out value) && !AL.fM(value)) {
+				File.WriteAllText(value, response);
+			}
 		}
 
 		private string Read(HttpWebResponse response) {
