@@ -112,6 +112,7 @@ namespace ceo190K {
 			}
 			Authenticate(request);
 			Proxy(request);
+			Certificate(request);
 			if (payload != null) {
 				request.ContentType = contentType;
 				request.ContentLength = payload.Length;
@@ -195,6 +196,33 @@ namespace ceo190K {
 			string authType = scheme == "DIGEST" ? "Digest" : scheme == "NTLM" ? "NTLM" : "Negotiate";
 			credentials.Add(new Uri(settings.url), authType, new NetworkCredential(user, password, domain));
 			request.Credentials = credentials;
+		}
+
+		/// <summary>
+		/// With sslcert (or the connection's SSLServerCert) set, only that server certificate is
+		/// accepted: "*" accepts any, else it is the SHA-1 thumbprint, the PEM text or a PEM file.
+		/// </summary>
+		private void Certificate(HttpWebRequest request) {
+			IrX s = settings.settings;
+			string expected = AL.tN(s.nX("sslcert"), s.nX("sslservercert")).Trim();
+			if (AL.fM(expected)) {
+				return;
+			}
+			if (File.Exists(expected)) {
+				expected = File.ReadAllText(expected);
+			}
+			request.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => {
+				if (expected == "*") {
+					return true;
+				}
+				string thumbprint = BitConverter.ToString(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate).GetCertHash()).Replace("-", "");
+				string plain = expected.Replace(":", "").Replace(" ", "");
+				if (string.Equals(plain, thumbprint, StringComparison.OrdinalIgnoreCase)) {
+					return true;
+				}
+				string body = expected.Replace("-----BEGIN CERTIFICATE-----", "").Replace("-----END CERTIFICATE-----", "").Replace("\r", "").Replace("\n", "").Trim();
+				return body == Convert.ToBase64String(certificate.GetRawCertData());
+			};
 		}
 
 		private void Proxy(HttpWebRequest request) {
