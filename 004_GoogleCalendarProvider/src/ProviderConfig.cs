@@ -40,7 +40,7 @@ namespace GoogleCalendarProvider {
     /// <returns/>
     public static IDataAccess CreateDataAccess(IDataConnection requestConnection, DataAccessOptions argOption) {
       if (ReferenceEquals(argOption, DataAccessOptions.EnhancedQuery)) {
-        NormalizationProtocol normalizationProtocol = new NormalizationProtocol(requestConnection, null);
+        MetadataDataAccess normalizationProtocol = new MetadataDataAccess(requestConnection);
         EncodingProtocol encodingProtocol = new EncodingProtocol(requestConnection, normalizationProtocol);
         ProtocolTracingStreamBuilder protocolTracingStreamBuilder = new ProtocolTracingStreamBuilder(requestConnection, encodingProtocol);
         ConcurrencyProtocol concurrencyProtocol = new ConcurrencyProtocol(requestConnection, protocolTracingStreamBuilder);
@@ -48,7 +48,7 @@ namespace GoogleCalendarProvider {
         return reconnector;
       }
       else {
-        NormalizationProtocol normalizationProtocol = new NormalizationProtocol(requestConnection, null);
+        MetadataDataAccess normalizationProtocol = new MetadataDataAccess(requestConnection);
         EncodingProtocol encodingProtocol = new EncodingProtocol(requestConnection, normalizationProtocol);
         ConcurrencyProtocol concurrencyProtocol = new ConcurrencyProtocol(requestConnection, encodingProtocol);
         RetryingDataAccess reconnector = new RetryingDataAccess(requestConnection, concurrencyProtocol);

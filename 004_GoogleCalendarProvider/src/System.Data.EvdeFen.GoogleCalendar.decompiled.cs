@@ -554,6 +554,10 @@ namespace GoogleCalendarProvider
 			return this.Items.K();
 		}
 
+		public int g() { return this.Count(); }
+
+		public void p(int matchType, string matchVal, string refColumnName) { this.RemoveMatchingWithExtra(matchType, matchVal, refColumnName); }
+
 		public void Sort()
 		{
 			this.Items.o(new Comparison<tv>(this.Compare));

@@ -57,6 +57,7 @@ namespace GoogleCalendarProvider {
 	/// </summary>
 	internal class CallbackList : ArrayList {
 		public CallbackList() { }
+		public CallbackList(int capacity) : base(capacity) { }
 		public int size() { return Count; }
 		public object get(int index) { return this[index]; }
 		public void set(int index, object value) { this[index] = value; }

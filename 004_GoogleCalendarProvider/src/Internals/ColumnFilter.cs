@@ -41,6 +41,15 @@ namespace GoogleCalendarProvider {
 				false, false, ConnectionStringUtil.WF(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
+		/// <summary>A column of a metadata table as B makes it, with extra information.</summary>
+		public static ColumnInfo n(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement,
+			bool isDbGenerated, object source, ObjectDictionary extraInfo) {
+			global::SharePointProvider.RequestParameters values = new global::SharePointProvider.RequestParameters();
+			if (extraInfo != null) foreach (System.Collections.DictionaryEntry e in extraInfo) values.Add((string)e.Key, e.Value);
+			return B(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+		}
+
 		/// <summary>The type name of a data type, as schema files write it.</summary>
 		public static string a(int dataType) {
 			switch (dataType) {

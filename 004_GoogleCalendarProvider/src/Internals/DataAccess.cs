@@ -6,14 +6,6 @@ using EvdeFen.Sql;
 
 namespace GoogleCalendarProvider {
 	/// <summary>
-	/// The end of the data-access chain: what no layer above answered has no tables, columns or
-	/// procedures, and a query on it is not supported.
-	/// </summary>
-	internal class NormalizationProtocol : ProxyIDataAccess {
-		public NormalizationProtocol(IDataConnection connection, IDataAccess next) : base(connection, next) { }
-	}
-
-	/// <summary>
 	/// The layer that runs the provider's operations (ProviderConfig.CommandTypes) for the tables
 	/// of the service: the tables of the schema scripts (Calendars, Colors, EventInstances) and one
 	/// table a calendar (LISTTABLES); their columns (from the script, or LISTTABLECOLUMNS); SELECT,
@@ -175,6 +167,7 @@ namespace GoogleCalendarProvider {
 			if (operation == "SELECT") return new ResultSetWriter(rows, parser.GetSelect(), Native, columns);
 			int affected = 0;
 			foreach (HttpHeaderSet row in rows) affected = Math.Max(affected, ConnectionStringUtil.WM(row.getValue("@affectedrows"), 0));
+			Native.SetLastResult(new CacheTableWriter(statement.GetTable(), rows, query.GetBatchId(), parser));
 			return new ResultSetWriter(new SimpleList<HttpHeaderSet>(), null, Native, columns, affected);
 		}
 
@@ -237,8 +230,11 @@ namespace GoogleCalendarProvider {
 		}
 	}
 
-	/// <summary>The layer that writes each query the chain runs to the connection's log before it runs.</summary>
-	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess {
+	/// <summary>
+	/// The layer of the enhanced-SQL chain (SupportEnhancedSQL): it writes each query the chain
+	/// runs to the connection's log before it runs.
+	/// </summary>
+	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess, vem {
 		public ProtocolTracingStreamBuilder(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {

@@ -112,6 +112,65 @@ namespace GoogleCalendarProvider {
 
 		public TableCollection e(string catalog, string schema, string table) { return new TableCollection(GetTables(catalog, schema, table)); }
 
+		public TableCollection r(string catalog, string schema, string table, bool withViews, int unused) { return r(catalog, schema, table, withViews); }
+
+		// The metadata's questions: options, tables, columns, procedures, indexes and keys as the
+		// metadata tables list them.
+		public IDataTypeExtension Ji() { return null; }
+		public DbOption WW() { return ProviderConfig.OptionsBuilder.Build(); }
+		public string RV(DbOptions option, string defaultValue) { return ProviderConfig.OptionsBuilder.GetConfigAsString(option, defaultValue); }
+		public bool Rj(DbOptions option, bool defaultValue) { return ProviderConfig.OptionsBuilder.GetConfigAsBoolean(option, defaultValue); }
+		public string ii(DbOptions option) { string[] values = ProviderConfig.OptionsBuilder.GetConfigAsStringArray(option, null); return values == null ? null : string.Join(",", values); }
+		public object ij(DbOptions option) { return ProviderConfig.OptionsBuilder.GetConfigAsObject(option); }
+		public bool Rk(string name, bool defaultValue) { return ConnectionStringUtil.WF(GetConnectionProperty(name), defaultValue); }
+
+		/// <summary>Whether the provider supports a feature (ProviderSettings.GetSupportedFeatures).</summary>
+		public bool iy(string feature) { return ("," + ProviderSettings.GetSupportedFeatures()).IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0; }
+
+		public IDataAccess AP() { return GetDataAccess(); }
+		public CatalogInfo[] Y() { return GetDataAccess().GetCatalogs(); }
+		public SchemaInfo[] N(string catalog) { return GetDataAccess().GetSchemas(catalog); }
+		public ColumnInfoCollection p(string catalog, string schema, string table) { return new ColumnInfoCollection(GetColumns(catalog, schema, table)); }
+		public TableCollection B(string catalog, string schema, string view) { return new TableCollection(GetViews(catalog, schema, view)); }
+		public mD r(string catalog, string schema, string table) { return new mD(GetDataAccess().GetIndexes(catalog, schema, table)); }
+		public LD L(string catalog, string schema, string procedure, bool withHidden) { return new LD(GetProcedures(catalog, schema, procedure)); }
+		public Le w(string catalog, string schema, string procedure) { return new Le(GetProcedureParameters(catalog, schema, procedure)); }
+
+		/// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
+		public TableCollection T(string catalog, string schema, string table, string[] types, YD options) {
+			TableCollection tables = new TableCollection();
+			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
+			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
+			if (!options.d) tables.RemoveMatching(1001, "");
+			if (options.N) tables.Sort();
+			return tables;
+		}
+
+		public TableCollection i(string catalog, string schema, string table, string[] types, YD options) { return T(catalog, schema, table, types, options); }
+
+		/// <summary>A table's columns, without hidden ones unless asked (options.D).</summary>
+		public ColumnInfo[] c(string catalog, string schema, string table, Ye options) {
+			ColumnInfoCollection columns = new ColumnInfoCollection(GetColumns(catalog, schema, table));
+			if (!options.D) columns.RemoveMatching(1001, "");
+			return columns.ToArray();
+		}
+
+		/// <summary>The foreign keys a table has (type 1: imported, 2: exported) when the chain knows them.</summary>
+		public ForeignKeyInfo[] x(string catalog, string schema, string table, int type) {
+			IRelationalDataAccess relational = GetDataAccess() as IRelationalDataAccess;
+			return relational == null ? new ForeignKeyInfo[0] : relational.GetForeignKeys(catalog, schema, table, type) ?? new ForeignKeyInfo[0];
+		}
+
+		public ef S() { return new ef(this); }
+
+		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
+		public CacheTableWriter AA() { return lastResult; }
+		internal void SetLastResult(CacheTableWriter result) { lastResult = result; }
+		private CacheTableWriter lastResult;
+
+		/// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
+		public object FW() { return null; }
+
 		public void SetIsolationLevel(int level) { isolationLevel = level; GetDataAccess().SetIsolationLevel(level); }
 		public void StartTransaction() { GetDataAccess().BeginTransaction(); }
 		public void SetLogSubscription(LogSubscription subscription) { logSubscription = subscription; }

@@ -11,6 +11,12 @@ namespace GoogleCalendarProvider {
 
 		/// <summary>The table of that name.</summary>
 		public TableInfo N(string name) { return GetByName(name); }
+		public TableInfo S(int index) { return GetAt(index); }
+		public void Q() { Sort(); }
+
+		protected internal override string GetFieldValue(TableInfo t, string field) {
+			switch (field) { case "SchemaName": return t.GetSchemaName(); case "CatalogName": return t.GetCatalogName(); case "TableType": return t.GetTableType(); default: return t.GetTableName(); }
+		}
 
 		public override int Compare(TableInfo t1, TableInfo t2) {
 			if (t1 == null || t2 == null) return 0;
@@ -38,6 +44,12 @@ namespace GoogleCalendarProvider {
 	/// quoted) into its parts: K gives one part, or three with null for a missing catalog.
 	/// </summary>
 	internal static class TableNameParser {
+		/// <summary>Whether an expression is a parameter (@name).</summary>
+		public static bool v(SqlExpression expression) {
+			SqlValueExpression value = expression as SqlValueExpression;
+			return value != null && value.IsParameter();
+		}
+
 		public static string[] K(SqlTokenizer tokenizer) {
 			SimpleList<string> parts = new SimpleList<string>();
 			while (!tokenizer.EOF()) {

@@ -1,0 +1,195 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace GoogleCalendarProvider {
+	/// <summary>The metadata tables can answer a whole query themselves: the result is complete.</summary>
+	internal sealed class Pv : IQueryEvaluationResult {
+		private readonly SQLQuery query;
+		public Pv(SQLQuery query) { this.query = query; }
+		public ResultInfo GetResultInfo() { return ResultInfo.Complete; }
+		public SQLQuery GetExecutableQuery() { return query; }
+		public ODataProvider.ValueList<object> GetUnsupportedElements() { return new ODataProvider.ValueList<object>(); }
+		public ODataProvider.StringDictionary<OperationRank, ODataProvider.ValueList<object>> GetUnsupportedOperations() { return new ODataProvider.StringDictionary<OperationRank, ODataProvider.ValueList<object>>(); }
+		public ODataProvider.StringDictionary<object, object> GetExecutionTips() { return new ODataProvider.StringDictionary<object, object>(); }
+	}
+
+	/// <summary>Makes the metadata's errors: w gives the provider error of a code.</summary>
+	internal static class Dv {
+		public static Exception w(int code, string message) { return ExceptionMapper.Create(code, message); }
+	}
+
+	/// <summary>Makes an empty row of a metadata table.</summary>
+	internal static class RowFactory {
+		public static HttpHeaderSet Y() { return new HttpHeaderSet(); }
+	}
+
+	/// <summary>The type name of an engine data type (L).</summary>
+	internal static class cv {
+		public static string L(int dataType) { return ColumnFilter.a(dataType); }
+	}
+
+	/// <summary>Matches a value against a LIKE pattern (Q).</summary>
+	internal static class Qc {
+		public static bool Q(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
+	}
+
+	/// <summary>How tables are listed: expand catalogs and schemas (M), include hidden ones (d), sort (N).</summary>
+	internal sealed class YD {
+		public bool M;
+		public bool d;
+		public bool N;
+	}
+
+	/// <summary>How columns are listed: with pseudo columns (L), hidden ones (D), resolved types (A), the API call column (E).</summary>
+	internal sealed class Ye {
+		public bool L;
+		public bool D;
+		public bool A;
+		public bool E;
+	}
+
+	/// <summary>A list of metadata items whose string fields can be filtered by name (p).</summary>
+	internal abstract class MetadataCollection<T> : ColumnCollection<T> {
+		protected MetadataCollection(T[] items) : base(items ?? new T[0]) { }
+		public override int Compare(T t1, T t2) { return CompareNames(GetKeyName(t1), GetKeyName(t2)); }
+	}
+
+	/// <summary>The indexes of tables (c gives one).</summary>
+	internal sealed class mD : MetadataCollection<IndexInfo> {
+		public mD(IndexInfo[] items) : base(items) { }
+		public IndexInfo c(int i) { return GetAt(i); }
+		protected internal override string GetKeyName(IndexInfo t) { return t.GetIndexName(); }
+		protected internal override string GetFieldValue(IndexInfo t, string field) {
+			switch (field) { case "SchemaName": return t.GetSchemaName(); case "TableName": return t.GetTableName(); default: return t.GetIndexName(); }
+		}
+	}
+
+	/// <summary>Procedures (B gives one).</summary>
+	internal sealed class LD : MetadataCollection<SpInfo> {
+		public LD(SpInfo[] items) : base(items) { }
+		public SpInfo B(int i) { return GetAt(i); }
+		protected internal override string GetKeyName(SpInfo t) { return t.GetProcedureName(); }
+		protected internal override string GetFieldValue(SpInfo t, string field) {
+			switch (field) { case "SchemaName": return t.GetSchemaName(); case "ProcedureType": return t.GetProcedureType(); default: return t.GetProcedureName(); }
+		}
+	}
+
+	/// <summary>Procedure parameters (a gives one).</summary>
+	internal sealed class Le : MetadataCollection<SpParameterInfo> {
+		public Le(SpParameterInfo[] items) : base(items) { }
+		public SpParameterInfo a(int i) { return GetAt(i); }
+		protected internal override string GetKeyName(SpParameterInfo t) { return t.GetParameterName(); }
+		protected internal override string GetFieldValue(SpParameterInfo t, string field) {
+			switch (field) { case "SchemaName": return t.GetSchemaName(); case "ProcedureName": return t.GetProcedureName(); default: return t.GetParameterName(); }
+		}
+	}
+
+	/// <summary>A metadata row made from a column map and values.</summary>
+	internal sealed class vHb {
+		public readonly ObjectDictionary Map;
+		public readonly CallbackList Values;
+		public vHb(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
+	}
+
+	internal sealed class HttpResponseWriter {
+		public readonly vHb Source;
+		public HttpResponseWriter(string prefix, vHb source) { Source = source; }
+	}
+
+	/// <summary>A row whose names are a shared column map and whose values are a list.</summary>
+	internal sealed class ExecutionGate : HttpHeaderSet {
+		public ExecutionGate(HttpResponseWriter writer, bool readOnly) {
+			setColumnMap(writer.Source.Map);
+			setValues(writer.Source.Values);
+		}
+	}
+
+	/// <summary>The enhanced-SQL layer of a data-access chain.</summary>
+	internal interface vem { }
+
+	/// <summary>
+	/// Resolves the column references of a metadata query: U takes the columns of the query's
+	/// table (by lower-case table name), Find gives a column of it.
+	/// </summary>
+	internal sealed class AP {
+		private readonly NativeConnection2 connection;
+		private KeyedRows<string, ColumnInfoCollection> tables = new KeyedRows<string, ColumnInfoCollection>();
+		public AP(NativeConnection2 connection) { this.connection = connection; }
+		public void U(SqlParser parser, KeyedRows<string, ColumnInfoCollection> tableColumns) { tables = tableColumns; }
+		public ColumnInfo Find(string table, string column) {
+			ColumnInfoCollection columns = table == null ? null : tables.getValue(table.ToLower());
+			if (columns == null) foreach (ColumnInfoCollection c in tables.Values) { columns = c; break; }
+			return columns == null ? null : columns.ContainsName(column);
+		}
+	}
+
+	/// <summary>
+	/// Walks a metadata query and checks that each column it names is a column of the table;
+	/// an unknown column fails the query.
+	/// </summary>
+	internal sealed class Pb : ISqlQueryVisitor {
+		private readonly AP resolver;
+		private readonly string table;
+		public Pb(NativeConnection2 connection, AP resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
+			this.resolver = resolver;
+			this.table = table;
+		}
+		public void Visit(SqlStatement statement) { }
+		public void Visit(SqlTable t) { }
+		public void Visit(SqlConditionNode condition) { }
+		public void Visit(SqlColumn column) {
+			if (column is SqlGeneralColumn) resolver.Find(table, column.GetColumnName());
+		}
+	}
+
+	/// <summary>Runs a query for the metadata: J gives the result of reading a whole table.</summary>
+	internal sealed class ef {
+		private readonly NativeConnection2 connection;
+		public ef(NativeConnection2 connection) { this.connection = connection; }
+		public IResultSet J(string table) {
+			return connection.GetDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+		}
+	}
+
+	/// <summary>
+	/// The last INSERT, UPDATE or DELETE of a connection: its table (T), the rows the service gave
+	/// back (a), its batch id (D) and its statement (c); sys_identity reads it.
+	/// </summary>
+	internal sealed class CacheTableWriter {
+		private readonly SqlTable table;
+		private readonly SimpleList<HttpHeaderSet> rows;
+		private readonly string batch;
+		private readonly SqlParser statement;
+		public CacheTableWriter(SqlTable table, SimpleList<HttpHeaderSet> rows, string batch, SqlParser statement) {
+			this.table = table; this.rows = rows; this.batch = batch; this.statement = statement;
+		}
+		public SqlTable T() { return table; }
+		public SimpleList<HttpHeaderSet> a() { return rows; }
+		public string D() { return batch; }
+		public SqlParser c() { return statement; }
+	}
+
+	/// <summary>
+	/// The status of the REPLICATE jobs a connection ran (sys_syncstatus): x gives the reader for
+	/// a connection's replication cache and narrows it to one statement, D moves to the next job.
+	/// The provider runs no replication (its cache executor is not in the build), so there are no
+	/// jobs to report.
+	/// </summary>
+	internal sealed class jg {
+		private jg() { }
+		public static jg x(NativeConnection2 connection, object cache) { return new jg(); }
+		public void x(SqlReplicateStatement replicate) { }
+		public bool D() { return false; }
+		public string T() { return null; }
+		public string g() { return null; }
+		public string U() { return null; }
+		public string Q() { return null; }
+		public string L() { return null; }
+		public TimeStamp o() { return null; }
+		public TimeStamp B() { return null; }
+		public long e() { return 0; }
+		public string c() { return null; }
+		public string I() { return null; }
+	}
+}
