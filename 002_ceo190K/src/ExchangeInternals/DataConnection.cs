@@ -130,7 +130,7 @@ namespace ceo190K {
 		}
 
 		public string GetCatalogName() {
-			return "CData";
+			return "EvdeFen";
 		}
 
 		public string GetSchemaName() {
@@ -218,7 +218,7 @@ namespace ceo190K {
 				extra.Add("other:fieldIndex", Cell(cells, 5));
 				bool key = flags.Contains("key");
 				bool readOnly = flags.Contains("readonly");
-				columns.Add(new ColumnInfo(columns.Count, null, "CData", "Exchange", table, null, name, null, DataType(type), type == "string" || type == "aggregate" ? 2000 : 0, 0, 0, type, false, true, false, !key, readOnly, key, false, "", "", extra));
+				columns.Add(new ColumnInfo(columns.Count, null, "EvdeFen", "Exchange", table, null, name, null, DataType(type), type == "string" || type == "aggregate" ? 2000 : 0, 0, 0, type, false, true, false, !key, readOnly, key, false, "", "", extra));
 			}
 			return columns.ToArray();
 		}
