@@ -501,7 +501,7 @@ namespace GoogleSheets {
 			{
 				while (enumerator.MoveNext())
 				{
-					string value = enumerator.get_Current();
+					string value = enumerator.Current;
 
 					list.Add(value);
 				}

@@ -1,0 +1,86 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Walks an ExpressionList (ExpressionList.CreateEnumerator).
+	/// </summary>
+	public class ItemEnumerator<T> : IEnumerator<T> {
+		private readonly IList<T> items;
+		private int index = -1;
+
+		public ItemEnumerator(IList<T> items) { this.items = items; }
+
+		public T Current { get { return items[index]; } }
+		object IEnumerator.Current { get { return Current; } }
+		public bool MoveNext() { return ++index < items.Count; }
+		public void Reset() { index = -1; }
+		public void Dispose() { }
+	}
+
+	/// <summary>
+	/// The part's map: R puts (and gives the value it replaced), m gets (the type's default when the
+	/// key is absent), B counts.
+	/// </summary>
+	public class KeyIndexMap<TKey, TValue> : Dictionary<TKey, TValue> {
+		public KeyIndexMap() { }
+		public KeyIndexMap(IEqualityComparer<TKey> comparer) : base(comparer) { }
+
+		public TValue R(TKey key, TValue value) {
+			TValue previous;
+			TryGetValue(key, out previous);
+			this[key] = value;
+			return previous;
+		}
+
+		public TValue m(TKey key) {
+			TValue value;
+			if (key == null || !TryGetValue(key, out value)) return default(TValue);
+			return value;
+		}
+
+		public int B() { return Count; }
+	}
+
+	/// <summary>
+	/// The part's growable list: m counts, K gets by index, y removes at an index, s inserts at an
+	/// index.
+	/// </summary>
+	public class StringList2<T> : List<T> {
+		public StringList2() { }
+		public StringList2(int capacity) : base(capacity) { }
+
+		public int m() { return Count; }
+		public T K(int index) { return this[index]; }
+		public T y(int index) {
+			T item = this[index];
+			RemoveAt(index);
+			return item;
+		}
+		public void s(T item, int index) { Insert(index, item); }
+	}
+
+	/// <summary>An untyped list: g counts, p gets by index, j removes at an index.</summary>
+	public class ItemList : ArrayList {
+		public int g() { return Count; }
+		public object p(int index) { return this[index]; }
+		public object j(int index) {
+			object item = this[index];
+			RemoveAt(index);
+			return item;
+		}
+	}
+
+	/// <summary>An untyped list whose R gives the count.</summary>
+	public class ObjectList : ArrayList {
+		public int R() { return Count; }
+	}
+
+	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>
+	public class JsonObjectMap : Hashtable {
+		public void p(object key, object value) { this[key] = value; }
+		public object O(object key) { return this[key]; }
+		public int A() { return Count; }
+	}
+}
