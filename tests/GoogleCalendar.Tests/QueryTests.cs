@@ -88,5 +88,28 @@ namespace GoogleCalendar.Tests
                 Assert.Equal("3599", row["ExpiresIn"]);
             }
         }
+
+        /// <summary>The tables job: sys_tables lists the tables of the schema scripts and one table a calendar.</summary>
+        [Fact]
+        public void SysTablesListsTheScriptTablesAndTheCalendars()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/users/me/calendarList" ? CalendarList : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthAccessToken"] = "test-token";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, "SELECT TableName FROM sys_tables");
+
+                DataTable table = new DataTable();
+                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "sys_tables", 0));
+
+                Assert.Equal(new[] { "Calendars", "Colors", "EventInstances", "Work" }, table.Rows.Cast<DataRow>().Select(r => (string)r["TableName"]).ToArray());
+            }
+        }
     }
 }

@@ -27,7 +27,7 @@ namespace GoogleCalendarProvider {
 		public override TableInfo[] GetTables(string catalog, string schema, string table) {
 			List<TableInfo> result = new List<TableInfo>();
 			foreach (TableInfo t in ListTables())
-				if (table == null || ConnectionStringUtil.WJ(t.GetTableName(), table)) result.Add(t);
+				if (string.IsNullOrEmpty(table) || ConnectionStringUtil.WJ(t.GetTableName(), table)) result.Add(t);
 			result.AddRange(base.GetTables(catalog, schema, table));
 			return result.ToArray();
 		}
@@ -100,7 +100,7 @@ namespace GoogleCalendarProvider {
 				result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), info.Groups[1].Value, "PROCEDURE", info.Groups[2].Value, null));
 			}
 			result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), "CreateSchema", "PROCEDURE", "Creates a schema file for the specified table.", null));
-			result.RemoveAll(p => procedure != null && !ConnectionStringUtil.WJ(p.GetProcedureName(), procedure));
+			result.RemoveAll(p => !string.IsNullOrEmpty(procedure) && !ConnectionStringUtil.WJ(p.GetProcedureName(), procedure));
 			result.AddRange(base.GetProcedures(catalog, schema, procedure));
 			return result.ToArray();
 		}
