@@ -50,6 +50,7 @@ namespace GoogleCalendarProvider {
 		public int c() { return Count; }
 		/// <summary>Takes the item at the index off the list.</summary>
 		public T o(int index) { T item = this[index]; RemoveAt(index); return item; }
+		public T S(int index) { return this[index]; }
 	}
 
 	/// <summary>

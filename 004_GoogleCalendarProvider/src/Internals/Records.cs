@@ -144,6 +144,8 @@ namespace GoogleCalendarProvider {
 		public CallbackList bl() { return getValues(); }
 		public ObjectDictionary bR() { return getColumnMap(); }
 		public void bG(CallbackList list) { setValues(list); }
+		public void bG(RecordList<object> list) { CallbackList values = new CallbackList(); values.AddRange(list); setValues(values); }
+		public void bn(bool value) { setIgnoreCase(value); }
 		public void bW(ObjectDictionary map) { setColumnMap(map); }
 		public string Get(string name) { return getValue(name); }
 		public string[] dz() { return getNames(); }
