@@ -1,0 +1,172 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Text;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The part's string and value helpers, under the names its callers use: tests for empty text,
+	/// case-insensitive comparison, parsing with a default, splitting, joining, formatting and
+	/// escaping.
+	/// </summary>
+	internal static class ErrorContext {
+		public static bool fY(string value) { return string.IsNullOrEmpty(value); }
+		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
+		public static bool IsEmpty(string value) { return string.IsNullOrEmpty(value); }
+
+		public static bool YP(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool EqualsIC(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool Eq(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+
+		/// <summary>A setting's name as the settings table keys it: no spaces, lower case.</summary>
+		public static string SpacelessNormalize(string name) {
+			if (name == null) return null;
+			StringBuilder text = new StringBuilder(name.Length);
+			foreach (char c in name) if (!char.IsWhiteSpace(c)) text.Append(char.ToLowerInvariant(c));
+			return text.ToString();
+		}
+
+		/// <summary>The text, or the default when it is null or empty.</summary>
+		public static string YI(string value, string defaultValue) { return string.IsNullOrEmpty(value) ? defaultValue : value; }
+
+		public static int YD(string value, int defaultValue) {
+			int result;
+			return value != null && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result) ? result : defaultValue;
+		}
+		public static int ToInt(string value, int defaultValue) { return YD(value, defaultValue); }
+		public static int PM(string value) { return int.Parse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture); }
+
+		public static double YU(string value, double defaultValue) {
+			double result;
+			return value != null && double.TryParse(value.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out result) ? result : defaultValue;
+		}
+
+		/// <summary>"true"/"false" (any case) as a flag; anything else gives the default.</summary>
+		public static bool Ys(string value, bool defaultValue) {
+			if (value == null) return defaultValue;
+			string text = value.Trim();
+			if (text.Equals("true", StringComparison.OrdinalIgnoreCase)) return true;
+			if (text.Equals("false", StringComparison.OrdinalIgnoreCase)) return false;
+			return defaultValue;
+		}
+		public static bool ToBool(string value, bool defaultValue) { return Ys(value, defaultValue); }
+		public static bool ToBoolean(object value, bool defaultValue) {
+			if (value is bool) return (bool)value;
+			return Ys(value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture), defaultValue);
+		}
+
+		public static string fP(int value) { return value.ToString(CultureInfo.InvariantCulture); }
+		public static string fP(long value) { return value.ToString(CultureInfo.InvariantCulture); }
+		public static string fx(bool value) { return value ? "true" : "false"; }
+		public static string fa(double value) { return value.ToString(CultureInfo.InvariantCulture); }
+		public static string ff(long value) { return value.ToString(CultureInfo.InvariantCulture); }
+		public static string ToSafeString(object value) { return value == null ? "" : Convert.ToString(value, CultureInfo.InvariantCulture); }
+
+		/// <summary>The message of an exception.</summary>
+		public static string ar(Exception e) { return e == null ? null : e.Message; }
+		public static string GetMessage(Exception e) { return ar(e); }
+
+		/// <summary>Escapes text for a URL part (spaces as %20).</summary>
+		public static string fV(string value) { return value == null ? null : Uri.EscapeDataString(value); }
+		public static string UrlEncode(string value) { return fV(value); }
+		public static string UrlDecode(string value) { return value == null ? null : Uri.UnescapeDataString(value.Replace('+', ' ')); }
+
+		/// <summary>Escapes the characters that XML reserves.</summary>
+		public static string EscapeXml(string value) {
+			if (value == null) return null;
+			return value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\"", "&quot;").Replace("'", "&apos;");
+		}
+		public static string fD(string value) { return EscapeXml(value); }
+
+		/// <summary>Splits on a separator string; empty text gives no parts.</summary>
+		public static string[] KY(string value, string separator) {
+			if (string.IsNullOrEmpty(value)) return new string[0];
+			return value.Split(new string[] { separator }, StringSplitOptions.None);
+		}
+		public static string[] KK(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
+		public static string[] Split(string value, char separator) { return KK(value, separator); }
+
+		/// <summary>Joins the parts with the separator.</summary>
+		public static string KV(string separator, string[] parts) { return string.Join(separator, parts); }
+
+		public static string KM(string format, params object[] args) { return string.Format(CultureInfo.InvariantCulture, format, args); }
+		public static string Kw(string format, params object[] args) { return string.Format(CultureInfo.InvariantCulture, format, args); }
+
+		/// <summary>Replaces every occurrence of a part of the text.</summary>
+		public static string aS(string value, string oldValue, string newValue) { return value == null ? null : value.Replace(oldValue, newValue ?? ""); }
+
+		/// <summary>The names of a key collection (or the items of a string list) as an array.</summary>
+		public static string[] aw(ICollection values) {
+			string[] result = new string[values.Count];
+			int i = 0;
+			foreach (object value in values) result[i++] = Convert.ToString(value, CultureInfo.InvariantCulture);
+			return result;
+		}
+
+		/// <summary>The text without surrounding white space (null stays null).</summary>
+		public static string fb(string value) { return value == null ? null : value.Trim(); }
+
+		/// <summary>A JSON value: a quoted, escaped string, or the text as it is.</summary>
+		public static string Yz(string value, bool quote) {
+			if (!quote) return value;
+			StringBuilder text = new StringBuilder("\"");
+			foreach (char c in value ?? "") {
+				switch (c) {
+					case '"': text.Append("\\\""); break;
+					case '\\': text.Append("\\\\"); break;
+					case '\n': text.Append("\\n"); break;
+					case '\r': text.Append("\\r"); break;
+					case '\t': text.Append("\\t"); break;
+					default:
+						if (c < ' ') text.Append("\\u").Append(((int)c).ToString("x4")); else text.Append(c);
+						break;
+				}
+			}
+			return text.Append('"').ToString();
+		}
+
+		/// <summary>Refuses a required value that is missing.</summary>
+		public static void OV(string value, string message) {
+			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
+		}
+	}
+
+	/// <summary>Java-style substring and comparison helpers.</summary>
+	internal static class StringHelper {
+		public static bool K(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		/// <summary>The text from begin up to (not including) end.</summary>
+		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
+		public static string L(string value, int begin) { return value.Substring(begin); }
+		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
+		public static string q(DescriptionBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
+		public static string[] m(string value, string separator) { return ErrorContext.KY(value, separator); }
+		public static string m(string value, int begin, int end) { return Substring(value, begin, end); }
+	}
+
+	/// <summary>Makes the provider's error for a source and a message.</summary>
+	internal static class ErrorFactory2 {
+		public static ApiException j(string source, string message) { return new ApiException(source, message); }
+	}
+
+	/// <summary>Takes the values of a delimited text, one row at a time (CsvParser, FixedWidthParser).</summary>
+	internal interface ICsvSink {
+		void AddValue(string value);
+		void EndRow();
+	}
+
+	/// <summary>
+	/// An error of the provider: the source (an HTTP status or the failing function) and the
+	/// message, which may be a format with its arguments.
+	/// </summary>
+	internal class ApiException : Exception {
+		private readonly string code;
+
+		public ApiException(string code, string message) : base(message) { this.code = code; }
+		public ApiException(string code, string message, Exception inner) : base(message, inner) { this.code = code; }
+		public ApiException(string code, string format, params object[] args) : base(string.Format(CultureInfo.InvariantCulture, format, args)) { this.code = code; }
+
+		public string GetCode() { return code; }
+	}
+}
