@@ -1,0 +1,160 @@
+Imports System.Collections.Specialized
+Imports DP2010.Modules
+Imports Xunit
+Imports Microsoft.Office.Core
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The shape jobs of the ribbon (row +1, clear), the table and textbox rules, and the steps every
+''' data provider applies to its table and to the settings it keeps in a tag.
+''' </summary>
+Public Class FunctionsTests
+
+    Private Shared Function NewTextbox(ByRef Pres As PowerPoint.Presentation) As PowerPoint.Shape
+        Pres = New PowerPoint.Application().Presentations.Add()
+        Pres.Slides.Add(1)
+        Return Pres.Slides(1).Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 10, 10, 200, 40)
+    End Function
+
+    Private Shared Function Sales() As DataTable
+        Dim t As New DataTable("Sales")
+        t.Columns.Add("Region", GetType(String))
+        t.Columns.Add("Amount", GetType(Double))
+        t.Columns.Add("Note", GetType(String))
+        t.Rows.Add("North", 50, "a")
+        t.Rows.Add("South", 300, "b")
+        t.Rows.Add("North", 120, "c")
+        t.Rows.Add("North", 200, "d")
+        t.Rows.Add("South", 90, "e")
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub RowPlusOneAndClearFindTheDataTextbox()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        Dim Shp As PowerPoint.Shape = NewTextbox(Pres)
+        Dim Settings As New DP2010.Design.Textbox(Pres, Shp)
+        Settings.Column = "Amount"
+        Settings.RowNumber = 2
+
+        Dim Shape As New DP2010.Design.Shape(Pres, Shp)
+        Assert.Equal(DP2010.Design.Shape.enumShapeType.Textbox, Shape.ShapeType)
+        Shape.RowNumberPlusOne()
+        Assert.Equal(3.0, Settings.RowNumber)
+
+        Shape.Clear()
+        Assert.False(Shape.DataPointEnabled)
+        Assert.Equal(0, Shp.Tags.Count)
+    End Sub
+
+    <Fact>
+    Public Sub NumericRuleLessThanColoursTheText()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        Dim Shp As PowerPoint.Shape = NewTextbox(Pres)
+        Dim Rule As New DP2010.Design.Rule
+        Rule.Enabled = True
+        Rule.RuleCondition.Column = "Amount"
+        Rule.RuleCondition.Comparison = DP2010.Design.Rule.enumRuleComparison.LessThan
+        Rule.RuleCondition.Value = "100"
+        Rule.RuleAction.SetForeColor = True
+        Rule.RuleAction.ForeColor = System.Drawing.Color.Red.ToArgb
+        Dim Rules As New List(Of DP2010.Design.Rule) From {Rule}
+        Dim Data As DataTable = Sales()
+
+        ' Row 2 holds 300: not below 100, the text keeps its colour.
+        DP2010.Runtime.Rules.Apply(False, DP2010.Runtime.Rules.enumRuleShapeType.Textbox, Shp, 0, 0, Rules, Nothing, Data, 2)
+        Assert.NotEqual(RGB(255, 0, 0), Shp.TextFrame.TextRange.Font.Color.RGB)
+        ' Row 1 holds 50.
+        DP2010.Runtime.Rules.Apply(False, DP2010.Runtime.Rules.enumRuleShapeType.Textbox, Shp, 0, 0, Rules, Nothing, Data, 1)
+        Assert.Equal(RGB(255, 0, 0), Shp.TextFrame.TextRange.Font.Color.RGB)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordsAndMultiLineSqlSurviveATag()
+        Dim Password As String = "s3cr=t; ~!"
+        Dim Stored As String = EncryptString(Password)
+        Assert.NotEqual(Password, Stored)
+        Assert.Equal(Password, EncryptString(Stored))
+
+        Dim Sql As String = "SELECT *" & vbCrLf & "FROM [Sales]" & vbLf & "WHERE x = 'C:\new'"
+        Dim OneLine As String = EncodeSQLOneLine(Sql)
+        Assert.DoesNotContain(vbLf, OneLine)
+        Assert.DoesNotContain(vbCr, OneLine)
+        Assert.Equal(Sql, DecodeSQLOneLine(OneLine))
+        Assert.Equal("SELECT 1", DecodeSQLOneLine("SELECT 1"))
+    End Sub
+
+    <Fact>
+    Public Sub VariablesGoIntoSqlAndUrls()
+        Dim Variables As New NameValueCollection From {{"Region", "North West"}}
+        Assert.Equal("WHERE Region = 'North West' AND `Other` = 1",
+                     SQLUseVariables("p.pptx", "WHERE Region = '`region`' AND `Other` = 1", Variables))
+        Assert.Equal("https://h/x?r=North%20West", URLUseVariables("p.pptx", "https://h/x?r=`Region`", Variables))
+        Assert.Equal("SELECT `a`", SQLUseVariables("p.pptx", "SELECT `a`", Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' The order the providers apply: filter, sort, row window, columns, row numbers.
+    ''' </summary>
+    <Fact>
+    Public Sub ProviderStepsShapeTheTable()
+        Dim Variables As New NameValueCollection From {{"Region", "North"}}
+        Dim t As DataTable = FilterDataTable("p.pptx", Sales(), "Region = '`Region`'", Variables)
+        Assert.Equal(3, t.Rows.Count)
+        t = SortDataLocal(t, "Amount", "", "Missing", "D", "", "")
+        Assert.Equal({200.0, 120.0, 50.0}, t.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Amount"))).ToArray)
+        t = FilterSpecialRowSelection(t, 2, 5)
+        Assert.Equal(2, t.Rows.Count)
+        t = FilterSpecialColumnSelection(t, "3, 1-2, 9")
+        Assert.Equal({"Note", "Region", "Amount"}, t.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray)
+        t = AddRowNumber(t)
+        Assert.Equal("RowNumber", t.Columns(0).ColumnName)
+        Assert.Equal({1, 2}, t.Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToArray)
+        Assert.Equal("c", t.Rows(0)("Note"))
+
+        Dim ds As New DataSet
+        ds.Tables.Add(Sales())
+        Assert.Equal(2, FilterSpecialRowSelection(ds, 4, 0).Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GroupingStartsEachScrollPageWithANewGroup()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        NewTextbox(Pres)
+        Dim Scroll As New DP2010.Design.SlideDataConnection(Pres.Slides(1), 4)
+        Scroll.ScrollStep = 2
+        Scroll.GroupBy = True
+        Scroll.GroupByColumn = "Region"
+        Dim t As DataTable = SortDataLocal(Sales(), "Region", "", "", "", "", "")
+
+        Dim Grouped As DataTable = GroupByDataTable(4, t, Scroll)
+        ' North x3 fills a page and a half, so one empty row ends it; South x2 fills the next page.
+        Assert.Equal(6, Grouped.Rows.Count)
+        Assert.True(IsDBNull(Grouped.Rows(3)("Region")))
+        Assert.Equal("South", Grouped.Rows(4)("Region"))
+        Assert.Equal(5, DataTableRemoveEmptyRows(Grouped).Rows.Count)
+        Assert.Same(t, GroupByDataTable(5, t, Scroll))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyChangedDataCountsAsNew()
+        Dim Old As DataTable = Sales()
+        Assert.True(DataTableModified(Nothing, Old))
+        Assert.False(DataTableModified(Old, Sales()))
+        Dim Changed As DataTable = Sales()
+        Changed.Rows(4)("Amount") = 91
+        Assert.True(DataTableModified(Old, Changed))
+    End Sub
+
+    <Fact>
+    Public Sub AnchorValuesBecomeHyperlinks()
+        Dim Value As String = "<a href=""https://example.org/x?a=1"" title='More'>Sales <b>up</b></a>"
+        Assert.True(IsHyperlink(Value))
+        Assert.Equal("https://example.org/x?a=1", HyperlinkLink(Value))
+        Assert.Equal("More", HyperlinkScreenTip(Value))
+        Assert.Equal("Sales up", HyperlinkDisplayText(Value))
+        Assert.False(IsHyperlink("Sales"))
+        Assert.Equal("Sales", HyperlinkDisplayText("Sales"))
+    End Sub
+
+End Class
