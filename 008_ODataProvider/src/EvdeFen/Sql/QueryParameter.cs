@@ -86,11 +86,6 @@ namespace EvdeFen.Sql
             _preferredDateFormats = formats;
         }
 
-        public string[] GetPreferredDateFormats()
-        {
-            return _preferredDateFormats;
-        }
-
         public override string ToString()
         {
             return _name + "=" + GetValueAsString();

@@ -84,11 +84,6 @@ namespace EvdeFen.Sql
             return _useTop;
         }
 
-        public void SetUseTop(bool useTop)
-        {
-            _useTop = useTop;
-        }
-
         public bool GetUseOffset()
         {
             return _useOffset;

@@ -62,11 +62,6 @@ namespace EvdeFen.Sql
 
         public abstract SqlBuilder Clone();
 
-        public RebuildOptions GetBuildOptions()
-        {
-            return _builder.GetRebuildOption();
-        }
-
         public void SetBuildOptions(RebuildOptions options)
         {
             _builder.SetRebuildOption(options);

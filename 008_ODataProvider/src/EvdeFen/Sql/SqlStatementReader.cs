@@ -30,11 +30,6 @@ namespace EvdeFen.Sql
             _dialect = dialect;
         }
 
-        public SqlTokenizer GetTokenizer()
-        {
-            return _tok;
-        }
-
         /// <summary>Reads a whole statement, which must end the text (a trailing ; is allowed).</summary>
         public SqlStatement ReadStatement(out StatementType type)
         {

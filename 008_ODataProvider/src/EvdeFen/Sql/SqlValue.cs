@@ -126,11 +126,6 @@ namespace EvdeFen.Sql
             return (int)GetValueAsNumber();
         }
 
-        public long GetValueAsLong()
-        {
-            return (long)GetValueAsNumber();
-        }
-
         public double GetValueAsDouble()
         {
             if (_originalValue is double || _originalValue is float)

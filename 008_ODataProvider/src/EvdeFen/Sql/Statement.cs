@@ -169,11 +169,6 @@ namespace EvdeFen.Sql
             _commandType = commandType;
         }
 
-        public int GetCommandBehavior()
-        {
-            return _commandBehavior;
-        }
-
         public void SetCommandBehavior(int commandBehavior)
         {
             _commandBehavior = commandBehavior;
