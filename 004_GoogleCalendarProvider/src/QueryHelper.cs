@@ -1044,7 +1044,7 @@ namespace GoogleCalendarProvider {
             for (; ag.MoveNext();) {
               SqlColumn q = ag.Current;
               bool s = false;
-              for (int y = 0; y < h.Count(); y++) {
+              for (int y = 0; y < h.g(); y++) {
                 af = !ConnectionStringUtil.WJ(h.GetColumnAt(y).GetColumnName(), q.GetColumnName());
                 if (!af) {
                   s = true;
@@ -1252,7 +1252,7 @@ namespace GoogleCalendarProvider {
       ColumnInfo m;
       try {
         // A null collection, or one for which p() holds, gives null rather than an error.
-        bool q = h == null || h.IsEmpty();
+        bool q = h == null || h.p();
         if (!q) {
           k = h.ContainsName(b);
         }

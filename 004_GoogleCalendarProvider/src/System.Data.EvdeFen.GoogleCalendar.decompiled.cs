@@ -556,6 +556,8 @@ namespace GoogleCalendarProvider
 
 		public int g() { return this.Count(); }
 
+		public bool p() { return this.IsEmpty(); }
+
 		public void p(int matchType, string matchVal, string refColumnName) { this.RemoveMatchingWithExtra(matchType, matchVal, refColumnName); }
 
 		public void Sort()

@@ -53,6 +53,8 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new System.DateTime(2019, 1, 2, 9, 0, 0, System.DateTimeKind.Utc).ToLocalTime(), (System.DateTime)table.Rows[0]["StartDateTime"]);
                 Assert.Equal("a@example.com,b@example.com", table.Rows[0]["AttendeesEmails"]);
                 Assert.Equal(new System.DateTime(2019, 1, 3), (System.DateTime)table.Rows[1]["StartDate"]);
+                Assert.Equal(new[] { false, true }, table.Rows.Cast<DataRow>().Select(r => (bool)r["AllDayEvent"]).ToArray());
+                Assert.Equal(new[] { "work@example.com", "work@example.com" }, table.Rows.Cast<DataRow>().Select(r => (string)r["CalendarId"]).ToArray());
             }
         }
 

@@ -14,7 +14,8 @@ namespace GoogleCalendarProvider {
 	/// separator. The extra paths add a value found elsewhere in the document (such as
 	/// "/json/nextPageToken") to every row under a name; the column paths add an element's JSON
 	/// text under a name. Each row is put in the context's table row and handed to the row
-	/// callback, or without one kept in the decoded rows.
+	/// callback, or without one kept in the decoded rows. The rows of one document share one
+	/// column map holding the fields of all of them.
 	/// </summary>
 	internal class JsonRowDecoder {
 		public const int DefaultMode = 0;
@@ -82,9 +83,13 @@ namespace GoogleCalendarProvider {
 				else if (found != null) elements.Add(found);
 			}
 			rowCount += elements.Count;
+			// All the rows are made before the first is handed on, on one column map, so the map
+			// already holds every field of the result when the first row is handled.
+			ObjectDictionary map = rowCallback != null ? context.getTableRow().getColumnMap() : null;
+			List<HttpHeaderSet> rows = new List<HttpHeaderSet>();
 			foreach (object element in elements) {
 				HttpHeaderSet row = new HttpHeaderSet();
-				if (rowCallback != null) row.setColumnMap(context.getTableRow().getColumnMap());
+				if (map != null) row.setColumnMap(map);
 				Flatten(element, "", row);
 				foreach (DictionaryEntry e in extraPaths) {
 					string v = Scalar(Find(root, (string)e.Key));
@@ -94,6 +99,9 @@ namespace GoogleCalendarProvider {
 					object v = Find(element, "/json/" + ((string)e.Key).TrimStart('/'));
 					if (v != null) row.setValue((string)e.Value, JsonParser.Write(v));
 				}
+				rows.Add(row);
+			}
+			foreach (HttpHeaderSet row in rows) {
 				if (rowCallback != null) {
 					context.setTableRow(row);
 					rowCallback.onRow(context);
