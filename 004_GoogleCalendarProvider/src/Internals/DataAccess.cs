@@ -114,7 +114,8 @@ namespace GoogleCalendarProvider {
 		private IResultSet ExecuteProcedure(SqlParser parser, QueryParameterCollection parameters) {
 			SqlExecStatement exec = parser.GetExec();
 			string name = exec.GetSPName();
-			HttpHeaderSet input = NewInput();
+			// The procedures work without an access token: the OAuth ones get one, CreateSchema writes a file.
+			HttpHeaderSet input = NewInput(false);
 			if (exec.GetColumns() != null) {
 				foreach (SqlColumn column in exec.GetColumns()) {
 					SqlCriteria named = column.GetValueExpr() as SqlCriteria;
@@ -125,18 +126,81 @@ namespace GoogleCalendarProvider {
 				}
 			}
 			if (parameters != null) foreach (QueryParameter p in parameters) input.setValue(p.GetName().TrimStart('@'), p.GetValueAsString());
+			SimpleList<HttpHeaderSet> rows = RunProcedure(name, input);
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (HttpHeaderSet row in rows)
+				foreach (string column in row.getNames())
+					if (!columns.Exists(c => ConnectionStringUtil.WJ(c.GetColumnName(), column))) columns.Add(new ColumnInfo(column, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+			return new ResultSetWriter(rows, null, Native, new ColumnInfoCollection(columns.ToArray()));
+		}
+
+		/// <summary>Runs a procedure: its script's values and operation, or the operation of its name.</summary>
+		private SimpleList<HttpHeaderSet> RunProcedure(string name, HttpHeaderSet input) {
 			string operation = name.ToUpperInvariant();
 			string script = ProviderSchema.Default().GetScript(name + ".MIROREL");
 			if (script != null) {
 				foreach (Match set in Regex.Matches(script, "<mirorel:set\\s+attr=\"([^\"]*)\"\\s+value=\"([^\"]*)\"")) input.setValue(set.Groups[1].Value, set.Groups[2].Value);
 				operation = Regex.Match(script, "<mirorel:call\\s+op=\"googlecalendarado([^\"]*)\"").Groups[1].Value.ToUpperInvariant();
 			}
-			SimpleList<HttpHeaderSet> rows = Run(operation, input, null);
-			List<ColumnInfo> columns = new List<ColumnInfo>();
-			foreach (HttpHeaderSet row in rows)
-				foreach (string column in row.getNames())
-					if (!columns.Exists(c => ConnectionStringUtil.WJ(c.GetColumnName(), column))) columns.Add(new ColumnInfo(column, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
-			return new ResultSetWriter(rows, null, Native, new ColumnInfoCollection(columns.ToArray()));
+			return Run(operation, input, null);
+		}
+
+		private static readonly Dictionary<string, string> memorySettings = new Dictionary<string, string>();
+
+		/// <summary>
+		/// InitiateOAuth REFRESH or GETANDREFRESH: when the connection has no access token, the
+		/// refresh token (of the connection, or kept at OAuthSettingsLocation, a file or
+		/// memory://name) is exchanged for one (RefreshOAuthAccessToken) and kept there too.
+		/// Getting a first token with GETANDREFRESH needs the browser sign-in, which the provider
+		/// does not start: GetOAuthAuthorizationURL and GetOAuthAccessToken do it by hand.
+		/// </summary>
+		private void EnsureAccessToken() {
+			string mode = connection.GetConnectionProperty("initiateoauth");
+			if (!(ConnectionStringUtil.WJ(mode, "REFRESH") || ConnectionStringUtil.WJ(mode, "GETANDREFRESH"))) return;
+			if (!ConnectionStringUtil.md(connection.GetConnectionProperty("oauthaccesstoken"))) return;
+			string location = connection.GetConnectionProperty("oauthsettingslocation");
+			string refresh = connection.GetConnectionProperty("oauthrefreshtoken");
+			if (ConnectionStringUtil.md(refresh)) refresh = ReadSetting(location, "oauthrefreshtoken");
+			if (ConnectionStringUtil.md(refresh))
+				throw new KeywordException("OAuthException", "InitiateOAuth needs an OAuthRefreshToken; get one with GetOAuthAuthorizationURL and GetOAuthAccessToken.");
+			HttpHeaderSet input = NewInput(false);
+			input.setValue("OAuthRefreshToken", refresh);
+			SimpleList<HttpHeaderSet> rows = RunProcedure("RefreshOAuthAccessToken", input);
+			string token = rows.Count > 0 ? rows[0].getValue("OAuthAccessToken") : null;
+			if (ConnectionStringUtil.md(token)) throw new KeywordException("OAuthException", "The OAuth access token could not be refreshed.");
+			string newRefresh = rows[0].getValue("OAuthRefreshToken");
+			connection.SetConnectionProperty("oauthaccesstoken", token);
+			WriteSettings(location, token, ConnectionStringUtil.md(newRefresh) ? refresh : newRefresh);
+		}
+
+		private static string ReadSetting(string location, string name) {
+			if (ConnectionStringUtil.md(location)) return null;
+			string text;
+			if (location.StartsWith("memory://", StringComparison.OrdinalIgnoreCase)) {
+				lock (memorySettings) if (!memorySettings.TryGetValue(location, out text)) return null;
+			} else {
+				string path = Environment.ExpandEnvironmentVariables(location);
+				if (!System.IO.File.Exists(path)) return null;
+				text = System.IO.File.ReadAllText(path);
+			}
+			ConnectionStringParser parser = new ConnectionStringParser(text);
+			for (NameValueHint pair = parser.B(); pair != null; pair = parser.B()) if (ConnectionStringUtil.WJ(pair.Name, name)) return pair.Hint;
+			return null;
+		}
+
+		private static void WriteSettings(string location, string accessToken, string refreshToken) {
+			if (ConnectionStringUtil.md(location)) return;
+			ConnectionStringWriter writer = new ConnectionStringWriter();
+			writer.a("oauthaccesstoken", accessToken);
+			writer.a("oauthrefreshtoken", refreshToken);
+			if (location.StartsWith("memory://", StringComparison.OrdinalIgnoreCase)) {
+				lock (memorySettings) memorySettings[location] = writer.Q();
+				return;
+			}
+			string path = Environment.ExpandEnvironmentVariables(location);
+			string folder = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(path));
+			if (!System.IO.Directory.Exists(folder)) System.IO.Directory.CreateDirectory(folder);
+			System.IO.File.WriteAllText(path, writer.Q());
 		}
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
@@ -183,8 +247,11 @@ namespace GoogleCalendarProvider {
 				input.setValue(set.Groups[1].Value, set.Groups[2].Value);
 		}
 
-		/// <summary>The connection's settings as an operation's input.</summary>
-		private HttpHeaderSet NewInput() {
+		/// <summary>The connection's settings as an operation's input (after InitiateOAuth got a token).</summary>
+		private HttpHeaderSet NewInput() { return NewInput(true); }
+
+		private HttpHeaderSet NewInput(bool withAccessToken) {
+			if (withAccessToken) EnsureAccessToken();
 			HttpHeaderSet input = new HttpHeaderSet();
 			foreach (string name in connection.ListConnectionPropertyNames()) input.setValue(name, connection.GetConnectionProperty(name));
 			QueryHelper.ApplyConnectionSettings(input, connection);
