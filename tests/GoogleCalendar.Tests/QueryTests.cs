@@ -113,5 +113,30 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new[] { "Calendars", "Colors", "EventInstances", "Work" }, table.Rows.Cast<DataRow>().Select(r => (string)r["TableName"]).ToArray());
             }
         }
+
+        /// <summary>A SELECT reads every page of events: the next page is asked for with the page token of the one before.</summary>
+        [Fact]
+        public void SelectReadsEveryPageOfEvents()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
+                target == "/calendar/v3/calendars/work%40example.com/events" ? "{\"nextPageToken\":\"p2\",\"items\":[{\"id\":\"e1\",\"summary\":\"One\"},{\"id\":\"e2\",\"summary\":\"Two\"}]}" :
+                target == "/calendar/v3/calendars/work%40example.com/events?pageToken=p2" ? "{\"items\":[{\"id\":\"e3\",\"summary\":\"Three\"}]}" : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthAccessToken"] = "test-token";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, "SELECT Id, Summary FROM [Work]");
+
+                DataTable table = new DataTable();
+                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+
+                Assert.Equal(new[] { "One", "Two", "Three" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
+            }
+        }
     }
 }

@@ -228,7 +228,19 @@ namespace GoogleCalendarProvider {
 			}
 			ApplyScriptSettings(input, ProviderSchema.Default().GetScript(table.GetTableName() + ".RSD"), method);
 			SimpleList<HttpHeaderSet> rows = Run(operation, input, objects);
-			if (operation == "SELECT") return new ResultSetWriter(rows, parser.GetSelect(), Native, columns);
+			if (operation == "SELECT") {
+				// A page that has more after it ends with a row holding "rows@next" (rows so far|page
+				// token); the SELECT runs again from there until a page ends without one.
+				string next;
+				while (rows.Count > 0 && !ConnectionStringUtil.md(next = rows[rows.Count - 1].getValue("rows@next"))) {
+					HttpHeaderSet page = input.copy();
+					page.setValue("rows@next", next);
+					SimpleList<HttpHeaderSet> more = Run(operation, page, objects);
+					if (more.Count == 0 || next == more[more.Count - 1].getValue("rows@next")) { rows.AddRange(more); break; }
+					rows.AddRange(more);
+				}
+				return new ResultSetWriter(rows, parser.GetSelect(), Native, columns);
+			}
 			int affected = 0;
 			foreach (HttpHeaderSet row in rows) affected = Math.Max(affected, ConnectionStringUtil.WM(row.getValue("@affectedrows"), 0));
 			Native.SetLastResult(new CacheTableWriter(statement.GetTable(), rows, query.GetBatchId(), parser));
