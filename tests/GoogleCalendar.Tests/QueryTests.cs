@@ -138,5 +138,34 @@ namespace GoogleCalendar.Tests
                 Assert.Equal(new[] { "One", "Two", "Three" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
             }
         }
+
+        /// <summary>
+        /// The conditions the service can apply become request parameters: SearchTerms q, a start
+        /// before a time timeMax (one second earlier for "&lt;"), Updated updatedMin, ORDER BY Updated
+        /// orderBy, LIMIT maxResults.
+        /// </summary>
+        [Fact]
+        public void ConditionsOrderAndLimitBecomeTheEventsRequestParameters()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? "{\"items\":[]}" : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthAccessToken"] = "test-token";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
+                    "SELECT * FROM [Work] WHERE SearchTerms = 'lunch' AND StartDateTime < '2019-02-01T00:00:00Z' AND Updated >= '2019-01-01T00:00:00Z' ORDER BY Updated LIMIT 5");
+
+                statement.Execute(new QueryParameterCollection()).Close();
+
+                Assert.Equal("GET /calendar/v3/calendars/work%40example.com/events?q=lunch&timeMax=2019-01-31T23%3A59%3A59%2B00%3A00" +
+                    "&updatedMin=2019-01-01T00%3A00%3A00%2B00%3A00&maxResults=5&orderBy=updated", server.Requests.Last());
+            }
+        }
     }
 }
