@@ -5,7 +5,7 @@ using System.Data;
 using System.Data.Common;
 using EvdeFen.Sql;
 
-namespace System.Data.CData.GoogleCalendar {
+namespace GoogleCalendarProvider {
 	/// <summary>The columns, and for each row the values, of data being synchronized.</summary>
 	public class TransformEventArgs : EventArgs {
 		public object Query;

@@ -7,6 +7,11 @@ using System.Globalization;
 using System.Runtime.Serialization;
 
 namespace System.Data.CData.GoogleCalendar {
+	public delegate void RowUpdatingEventHandler(object sender, RowUpdatingEventArgs e);
+	public delegate void RowUpdatedEventHandler(object sender, RowUpdatedEventArgs e);
+}
+
+namespace GoogleCalendarProvider {
 	/// <summary>An error of the provider, with its code.</summary>
 	[Serializable]
 	public class GoogleCalendarException : DbException {
@@ -21,13 +26,6 @@ namespace System.Data.CData.GoogleCalendar {
 		List<string> ListSchemas();
 		string GetSchema(string schemaName);
 	}
-
-	public delegate void RowUpdatingEventHandler(object sender, RowUpdatingEventArgs e);
-	public delegate void RowUpdatedEventHandler(object sender, RowUpdatedEventArgs e);
-}
-
-namespace GoogleCalendarProvider {
-	using System.Data.CData.GoogleCalendar;
 
 	/// <summary>Formats the provider's messages with the invariant culture.</summary>
 	internal static class MessageFormatter2 {
