@@ -19,6 +19,19 @@ namespace EvdeFen.Sql.Tests
             Assert.Equal(expected, criteria.Evaluate().GetValueAsBool());
         }
 
+        [Theory]
+        [InlineData("TableName = 'Work'", false)]
+        [InlineData("TableName = 'Work' AND 1 = 0", true)]
+        [InlineData("TableName = 'Work' OR 1 = 1", false)]
+        [InlineData("NULL = 1", true)]
+        [InlineData("NOT (TableName LIKE 'W%')", false)]
+        public void MetadataListingIsSkippedOnlyForACriteriaThatCanNeverMatch(string where, bool skipped)
+        {
+            // The metadata accesses list nothing when the WHERE evaluates to null or false.
+            object value = SqlParser.Parse("SELECT * FROM sys_tablecolumns WHERE " + where).GetSelect().GetCriteria().Evaluate();
+            Assert.Equal(skipped, value == null || value.Equals(false));
+        }
+
         [Fact]
         public void BuilderReplacesCriteriaAndLimitWithoutTouchingTheStatement()
         {

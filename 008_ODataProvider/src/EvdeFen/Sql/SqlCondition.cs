@@ -34,12 +34,20 @@ namespace EvdeFen.Sql
             return _left.IsEvaluatable() && _right.IsEvaluatable();
         }
 
+        /// <summary>
+        /// AND and OR of three values: a false side makes AND false and a true side makes OR true
+        /// even when the other side depends on the row; otherwise an unknown side leaves it unknown.
+        /// </summary>
         public override SqlValue Evaluate()
         {
-            bool l = _left.Evaluate().GetValueAsBool();
-            bool r = _right.Evaluate().GetValueAsBool();
-            bool result = _logicOp == SqlLogicalOperator.Or ? l || r : l && r;
-            return new SqlValue(SqlValueType.BOOLEAN, result ? "true" : "false");
+            SqlValue left = _left.Evaluate();
+            SqlValue right = _right.Evaluate();
+            bool? l = left.Truth();
+            bool? r = right.Truth();
+            bool unknown = left.GetValueType() == SqlValueType.UNKNOWN || right.GetValueType() == SqlValueType.UNKNOWN;
+            if (_logicOp == SqlLogicalOperator.Or)
+                return SqlValue.FromTruth(l == true || r == true ? true : l == null || r == null ? (bool?)null : false, unknown);
+            return SqlValue.FromTruth(l == false || r == false ? false : l == null || r == null ? (bool?)null : true, unknown);
         }
 
         public override void Accept(ISqlQueryVisitor visitor)

@@ -23,7 +23,7 @@ namespace EvdeFen.Sql
         public override SqlValue Evaluate()
         {
             SqlValue value = _condition.Evaluate();
-            return value.IsNull() ? value : new SqlValue(SqlValueType.BOOLEAN, value.GetValueAsBool() ? "false" : "true");
+            return value.IsKnown() ? new SqlValue(SqlValueType.BOOLEAN, value.GetValueAsBool() ? "false" : "true") : value;
         }
 
         public override void Accept(ISqlQueryVisitor visitor)

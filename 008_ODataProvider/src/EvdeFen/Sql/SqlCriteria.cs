@@ -150,6 +150,8 @@ namespace EvdeFen.Sql
         /// <summary>Compares two known values; the result is a BOOLEAN value, or NULL.</summary>
         public override SqlValue Evaluate()
         {
+            if (!IsEvaluatable())
+                return SqlValue.UNKNOWN;
             SqlValue left = _left.Evaluate();
             if (_operator == ComparisonType.IS || _operator == ComparisonType.IS_NOT)
             {

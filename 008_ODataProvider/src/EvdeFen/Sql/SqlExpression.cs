@@ -20,10 +20,13 @@ namespace EvdeFen.Sql
             return false;
         }
 
-        /// <summary>The value of an expression that IsEvaluatable.</summary>
+        /// <summary>
+        /// The value of an expression that IsEvaluatable; SqlValue.UNKNOWN for one whose value
+        /// depends on the row (a column).
+        /// </summary>
         public virtual SqlValue Evaluate()
         {
-            throw new InvalidOperationException("The expression " + ToString() + " can't be evaluated without a row.");
+            return SqlValue.UNKNOWN;
         }
 
         /// <summary>The expression as SQL text.</summary>

@@ -36,6 +36,8 @@ namespace EvdeFen.Sql
 
         public override SqlValue Evaluate()
         {
+            if (!IsEvaluatable())
+                return SqlValue.UNKNOWN;
             SqlValue l = _left.Evaluate();
             SqlValue r = _right.Evaluate();
             if (l.IsNull() || r.IsNull())

@@ -11,6 +11,9 @@ namespace EvdeFen.Sql
     {
         public static readonly SqlValue NULL = new SqlValue(SqlValueType.NULL, null);
 
+        /// <summary>The value of an expression that depends on the row.</summary>
+        public static readonly SqlValue UNKNOWN = new SqlValue(SqlValueType.UNKNOWN, null);
+
         /// <summary>The format dates are written in when a value gives none.</summary>
         public const string DEFAULTDATETIMEFORMAT = "yyyy-MM-dd'T'HH:mm:ss.fff";
 
@@ -32,7 +35,7 @@ namespace EvdeFen.Sql
 
         public SqlValue(SqlValueType valueType, string text)
         {
-            _valueType = text == null && valueType != SqlValueType.STRING ? SqlValueType.NULL : valueType;
+            _valueType = text == null && valueType != SqlValueType.STRING && valueType != SqlValueType.UNKNOWN ? SqlValueType.NULL : valueType;
             _text = text;
             _originalValue = text;
             _dataType = ToDataType(_valueType);
@@ -74,15 +77,21 @@ namespace EvdeFen.Sql
             return _valueType == SqlValueType.NULL;
         }
 
+        /// <summary>True for a known value: neither NULL nor dependent on the row.</summary>
+        internal bool IsKnown()
+        {
+            return _valueType != SqlValueType.NULL && _valueType != SqlValueType.UNKNOWN;
+        }
+
         public string GetValueAsString()
         {
-            return _valueType == SqlValueType.NULL ? null : _text;
+            return IsKnown() ? _text : null;
         }
 
         /// <summary>The value as text; a date value is written with the given format.</summary>
         public string GetValueAsString(string dateFormat)
         {
-            if (_valueType == SqlValueType.NULL)
+            if (!IsKnown())
                 return null;
             if (dateFormat != null && dateFormat.Length > 0 && _originalValue is DateTime)
                 return ((DateTime)_originalValue).ToString(dateFormat, CultureInfo.InvariantCulture);
@@ -99,6 +108,12 @@ namespace EvdeFen.Sql
                 return dateFormat != null && dateFormat.Length > 0 ? date.ToString(dateFormat, CultureInfo.InvariantCulture) : ToText(date, null);
             }
             return GetValueAsString(dateFormat);
+        }
+
+        /// <summary>The value as a boolean, or defaultValue when it is NULL or unknown.</summary>
+        public bool GetValueAsBool(bool defaultValue)
+        {
+            return IsKnown() ? GetValueAsBool() : defaultValue;
         }
 
         public bool GetValueAsBool()
@@ -149,11 +164,34 @@ namespace EvdeFen.Sql
 
         public override string ToString()
         {
-            return _valueType == SqlValueType.NULL ? "NULL" : _text;
+            return _valueType == SqlValueType.NULL ? "NULL" : _valueType == SqlValueType.UNKNOWN ? "UNKNOWN" : _text;
         }
 
+        /// <summary>A condition's truth: true, false, or null when it is NULL or unknown.</summary>
+        internal bool? Truth()
+        {
+            return IsKnown() ? GetValueAsBool() : (bool?)null;
+        }
+
+        internal static SqlValue FromTruth(bool? truth, bool unknown)
+        {
+            if (truth == null)
+                return unknown ? UNKNOWN : NULL;
+            return new SqlValue(SqlValueType.BOOLEAN, truth.Value ? "true" : "false");
+        }
+
+        /// <summary>
+        /// Compared with a boolean, a condition's value: a BOOLEAN equals its truth, and NULL
+        /// equals false (a condition that is NULL matches no row); an unknown value equals neither.
+        /// </summary>
         public override bool Equals(object obj)
         {
+            if (obj is bool)
+            {
+                if (_valueType == SqlValueType.NULL)
+                    return !(bool)obj;
+                return _valueType == SqlValueType.BOOLEAN && GetValueAsBool() == (bool)obj;
+            }
             SqlValue other = obj as SqlValue;
             return other != null && other._valueType == _valueType && string.Equals(other._text, _text);
         }
