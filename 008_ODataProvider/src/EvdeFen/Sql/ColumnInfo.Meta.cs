@@ -25,6 +25,12 @@ namespace EvdeFen.Sql
             _binaryDataType = binaryDataType;
         }
 
+        /// <summary>A result column at a place, under its table and column names and aliases, with its type and size.</summary>
+        public ColumnInfo(int ordinal, string tableName, string tableAlias, string columnName, string columnAlias, int dataType, int columnSize)
+         : this(ordinal, "", "", "", tableName, tableAlias, columnName, columnAlias, dataType, columnSize, 0, 0, GetDataTypeName(dataType),
+                false, false, false, true, true, false, false, null, null, null) {
+        }
+
         /// <summary>The data type binary values of the column are read as; 0 when none is set.</summary>
         public int GetBinaryDataType() {
             return _binaryDataType;

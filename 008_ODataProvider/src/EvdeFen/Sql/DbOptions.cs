@@ -158,6 +158,9 @@ namespace EvdeFen.Sql
         IteratorOptimizations,
         ResultSetPolicyDesired,
         CatalogViewsToShow,
-        UndocumentedProperties
+        UndocumentedProperties,
+        ReplicateExtraCheckColumns,
+        ResourceKey,
+        IdentifierEscape
     }
 }
