@@ -101,6 +101,19 @@ namespace EvdeFen.Sql
         }
     }
 
+    /// <summary>Conversions between the column metadata forms.</summary>
+    public static class InfoUtilities
+    {
+        /// <summary>Each column as a MetaInfo at its place in the array.</summary>
+        public static MetaInfo[] ConvertToMetaInfos(ColumnInfo[] columns)
+        {
+            MetaInfo[] infos = new MetaInfo[columns == null ? 0 : columns.Length];
+            for (int i = 0; i < infos.Length; i++)
+                infos[i] = columns[i] as MetaInfo ?? MetaInfo.CreateFrom(i, columns[i].GetTableName(), columns[i].GetTableAlias(), columns[i].GetColumnName(), columns[i].GetColumnAlias(), columns[i]);
+            return infos;
+        }
+    }
+
     /// <summary>
     /// What a resolved select-list column carries: its ColumnInfo, the name it had at the
     /// source, and how its value is found (a formula, a constant).

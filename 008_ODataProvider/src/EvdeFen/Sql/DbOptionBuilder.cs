@@ -55,6 +55,15 @@ namespace EvdeFen.Sql
             return Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
         }
 
+        public int GetConfigAsInteger(DbOptions option, int defaultValue)
+        {
+            object value = GetConfigAsObject(option);
+            int result;
+            if (value is int)
+                return (int)value;
+            return value != null && int.TryParse(value.ToString(), out result) ? result : defaultValue;
+        }
+
         public bool GetConfigAsBoolean(DbOptions option)
         {
             return GetConfigAsBoolean(option, false);

@@ -161,6 +161,9 @@ namespace EvdeFen.Sql
         UndocumentedProperties,
         ReplicateExtraCheckColumns,
         ResourceKey,
-        IdentifierEscape
+        IdentifierEscape,
+        AddCustomFunctionsAndProcedures,
+        TableIdentifierParts,
+        TableRequiresParameters
     }
 }

@@ -5,6 +5,8 @@ namespace EvdeFen.Sql
     {
         public string ColumnName;
         public string DataType;
+        /// <summary>The type as the provider names it, when it differs from DataType.</summary>
+        public string ProviderDataType;
         public string ColumnSize;
         public string Scale;
         public bool IsKey;
