@@ -1,6 +1,6 @@
 namespace ODataProvider {
     using System;
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
     using System.Collections;
     using System.Collections.Generic;
 

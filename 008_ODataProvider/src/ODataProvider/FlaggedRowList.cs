@@ -1,5 +1,5 @@
 namespace ODataProvider {
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
 
     /// <summary>
     /// A list of condition nodes with a pending flag that can only be cleared, never set again.

@@ -1,6 +1,6 @@
 using System.Collections;
 using System.Collections.Generic;
-using System.Data.CData.Sql;
+using EvdeFen.Sql;
 namespace ODataProvider
 {
 	/// <summary>

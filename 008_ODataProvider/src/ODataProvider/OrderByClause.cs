@@ -1,7 +1,7 @@
 using ODataProvider;
 using System;
 using System.Collections.Generic;
-using System.Data.CData.Sql;
+using EvdeFen.Sql;
 using System.Numerics;
 using System.Runtime.CompilerServices;
 using CData = System.Data.CData;

@@ -1,5 +1,5 @@
 using System;
-using System.Data.CData.Sql;
+using EvdeFen.Sql;
 using System.Numerics;
 using System.Resources;
 using Vn = System.Type;

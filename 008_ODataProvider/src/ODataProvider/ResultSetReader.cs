@@ -1,6 +1,6 @@
 namespace ODataProvider {
     using System;
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
     
     /// <summary>
     /// Adapts the engine result to a forward-only cursor; Previous always fails and Absolute only

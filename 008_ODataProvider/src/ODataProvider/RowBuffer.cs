@@ -1,6 +1,6 @@
 namespace ODataProvider {
     using System;
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
 
     /// <summary>
     /// Buffers rows for a join; when join keys are given, the rows are hashed by key instead of

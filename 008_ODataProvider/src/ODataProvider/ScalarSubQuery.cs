@@ -1,6 +1,6 @@
 namespace ODataProvider {
     using System;
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
 
     class ScalarSubQuery : CtG {
         internal ScalarSubQuery(SqlSubQueryExpression sqe, String tableAlias, ConditionNode row, bool deep, ExecutionContext coeCache, IDataConnection conn)

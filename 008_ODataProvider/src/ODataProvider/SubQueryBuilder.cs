@@ -1,6 +1,6 @@
 namespace ODataProvider {
     using System;
-    using System.Data.CData.Sql;
+    using EvdeFen.Sql;
     
     abstract class SubQueryBuilder<T> : Cto<T> {
         private ValueList<CtQ<T>> details = new ValueList<CtQ<T>>();

@@ -1,0 +1,27 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The error the clients and parsers raise: a numeric code with its message, or a wrapped
+	/// exception.
+	/// </summary>
+	internal class DirectoryException : Exception
+	{
+		private int code;
+
+		public DirectoryException(int code, string message) : base(message)
+		{
+			this.code = code;
+		}
+
+		public DirectoryException(Exception inner) : base(inner == null ? "" : inner.Message, inner)
+		{
+			DirectoryException other = inner as DirectoryException;
+			this.code = other != null ? other.code : -1;
+		}
+
+		/// <summary>The error code.</summary>
+		public int G() { return this.code; }
+	}
+}
