@@ -55,8 +55,8 @@ namespace Host
             AddCommand("Add rectangle", () => AddShape(Slide.Shapes.AddShape(MsoAutoShapeType.msoShapeRectangle, 100, 100, 100, 60), null));
             _commands.Items.Add(new ToolStripSeparator());
             AddCommand("Slide show", () => Pres.SlideShowSettings.Run());
-            AddCommand("Next slide", () => Pres.SlideShowWindow.View.Next());
-            AddCommand("End show", () => Pres.SlideShowWindow.View.Exit());
+            AddCommand("Next slide", () => Pres.SlideShowWindow?.View.Next());
+            AddCommand("End show", () => Pres.SlideShowWindow?.View.Exit());
 
             _slides.SelectedIndexChanged += (s, e) =>
             {
