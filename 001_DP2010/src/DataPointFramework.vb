@@ -128,19 +128,24 @@ Partial Public Class DataPointFramework
 
     ''' <summary>
     ''' The ribbon's row buttons (+1, -1 and the row box) start disabled; they are enabled while a
-    ''' single DataPoint shape is selected.
+    ''' single DataPoint shape of a kind with a row number is selected.
     ''' </summary>
     Public Sub PowerPoint_WindowSelectionChange(ByVal Sel As Microsoft.Office.Interop.PowerPoint.Selection)
         Try
             Dim Shp As Microsoft.Office.Interop.PowerPoint.Shape = Utils.SelectedShape()
-            Dim IsDataPointShape As Boolean = False
+            Dim HasRow As Boolean = False
             If Not Shp Is Nothing Then
-                IsDataPointShape = (New Design.Shape(Utils.ActivePresentation(), Shp, "").ShapeType <> Design.Shape.enumShapeType.[Nothing])
+                Select Case New Design.Shape(Utils.ActivePresentation(), Shp, "").ShapeType
+                    Case Design.Shape.enumShapeType.Audio, Design.Shape.enumShapeType.Image, Design.Shape.enumShapeType.Meter,
+                         Design.Shape.enumShapeType.Pointer, Design.Shape.enumShapeType.Object, Design.Shape.enumShapeType.Textbox,
+                         Design.Shape.enumShapeType.Video
+                        HasRow = True
+                End Select
             End If
             With Globals.Ribbons.Ribbon1
-                .ButtonShapesPlus1.Enabled = IsDataPointShape
-                .ButtonShapesMinus1.Enabled = IsDataPointShape
-                .EditBoxRow.Enabled = IsDataPointShape
+                .ButtonShapesPlus1.Enabled = HasRow
+                .ButtonShapesMinus1.Enabled = HasRow
+                .EditBoxRow.Enabled = HasRow
             End With
         Catch ex As Exception
             LogMessageToFile("Error WindowSelectionChange: " & ex.Message)
