@@ -126,6 +126,12 @@ namespace GoogleSheets {
 			return text.Append('"').ToString();
 		}
 
+		/// <summary>A header cell without surrounding white space.</summary>
+		public static string ai(string value) { return value == null ? null : value.Trim(); }
+
+		/// <summary>A header cell on one line: line breaks become spaces.</summary>
+		public static object aV(string value) { return value == null ? null : value.Replace("\r\n", " ").Replace('\n', ' ').Replace('\r', ' '); }
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);

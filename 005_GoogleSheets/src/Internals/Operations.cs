@@ -1,0 +1,49 @@
+using System;
+using System.Collections;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// What an operation sees while it runs: its inputs (HY, aS), the input and output items, the
+	/// output rows it pushes (ar sets a value of the current output row, le pushes it), named
+	/// objects of the run (Hb, ae), the log (aG) and the running of other operations on an item (xV
+	/// with a listener for the rows, ao collecting the rows, aM ignoring them, xN collecting them
+	/// with a listener).
+	/// </summary>
+	internal interface IRequestContext {
+		string HY(string name);
+		string aS(string name, int index);
+		void ar(string name, string value);
+		void le();
+		JsonWriter lG();
+		JsonWriter lM();
+		JsonWriter lo();
+		void aG(string title, object details);
+		object Hb(string name);
+		void ae(string name, object value);
+		void xV(IApiMethod operation, JsonWriter item, object listener);
+		JsonWriter[] ao(IApiMethod operation, JsonWriter item);
+		void aM(IApiMethod operation, JsonWriter item);
+		JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener);
+	}
+
+	/// <summary>An operation: it runs in a request context.</summary>
+	internal interface IApiMethod {
+		void Execute(IRequestContext context);
+	}
+
+	/// <summary>An operation that takes the rows of its response one at a time.</summary>
+	internal interface IRowSource {
+		void ProcessRow(JsonWriter row);
+	}
+
+	/// <summary>A step of the response pipeline (ResultStep): it is set up with the context and shapes each row.</summary>
+	internal interface IValueWriter {
+		void OnStart(IRequestContext context);
+		void Initialize(IRequestContext context);
+		void OnRow(JsonWriter row);
+		bool HasRows();
+		bool HasHeader();
+		bool HasFooter();
+		void ProcessRow(JsonWriter row);
+	}
+}
