@@ -178,9 +178,6 @@ Bottom:
         End Sub
 
         ''' <summary>
-        ''' After new data, HasNewData keeps returning True until this is called.
-        ''' </summary>
-        ''' <summary>
         ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
         ''' </summary>
         Public Sub Dispose()
@@ -188,6 +185,9 @@ Bottom:
             If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
         End Sub
 
+        ''' <summary>
+        ''' After new data, HasNewData keeps returning True until this is called.
+        ''' </summary>
         Public Sub ResetNewData()
             _NewData = False
         End Sub

@@ -916,10 +916,6 @@ Namespace DataProvider
         End Sub
 
         ''' <summary>
-        ''' _NewData is set only by OpenData when the data changed. It stays True until this is
-        ''' called.
-        ''' </summary>
-        ''' <summary>
         ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
         ''' </summary>
         Public Sub Dispose()
@@ -927,6 +923,10 @@ Namespace DataProvider
             If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
         End Sub
 
+        ''' <summary>
+        ''' _NewData is set only by OpenData when the data changed. It stays True until this is
+        ''' called.
+        ''' </summary>
         Public Sub ResetNewData()
             _NewData = False
         End Sub

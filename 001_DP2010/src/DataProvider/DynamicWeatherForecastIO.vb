@@ -1648,9 +1648,6 @@ Public Class DynamicWeatherForecastIO
     End Sub
     Private WithEvents _tmrRefresh As System.Timers.Timer
     ''' <summary>
-    ''' Clears the flag that OpenData sets when a changed table arrives.
-    ''' </summary>
-    ''' <summary>
     ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
     ''' </summary>
     Public Sub Dispose()
@@ -1658,6 +1655,9 @@ Public Class DynamicWeatherForecastIO
         If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Clears the flag that OpenData sets when a changed table arrives.
+    ''' </summary>
     Public Sub ResetNewData()
         _NewData = False
     End Sub

@@ -916,9 +916,6 @@ Public Class MicrosoftSQLServer
 
 #Region " Function HasNewData"
     ''' <summary>
-    ''' Clears the flag set by OpenData; it is not cleared anywhere else.
-    ''' </summary>
-    ''' <summary>
     ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
     ''' </summary>
     Public Sub Dispose()
@@ -926,6 +923,9 @@ Public Class MicrosoftSQLServer
         If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Clears the flag set by OpenData; it is not cleared anywhere else.
+    ''' </summary>
     Public Sub ResetNewData()
         _NewData = False
     End Sub

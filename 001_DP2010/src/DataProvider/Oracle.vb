@@ -938,10 +938,6 @@ Namespace DataProvider
 
         End Sub
         ''' <summary>
-        ''' _NewData is set by OpenData when changed data is detected. It stays set until this is
-        ''' called.
-        ''' </summary>
-        ''' <summary>
         ''' Stops the refresh timer for good; DataConnection.Dispose calls this when the connection goes.
         ''' </summary>
         Public Sub Dispose()
@@ -949,6 +945,10 @@ Namespace DataProvider
             If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
         End Sub
 
+        ''' <summary>
+        ''' _NewData is set by OpenData when changed data is detected. It stays set until this is
+        ''' called.
+        ''' </summary>
         Public Sub ResetNewData()
             _NewData = False
         End Sub
