@@ -156,8 +156,22 @@ namespace GoogleSheets {
 			values = copy;
 		}
 
+		/// <summary>The value of a name as it is held (text, or a list of values).</summary>
+		internal object GetRaw(string name) { return ValueOf(name); }
+		internal void SetRaw(string name, object value) {
+			ObjectList list = value as ObjectList;
+			if (list != null) { ObjectList copy = new ObjectList(); copy.AddRange(list); value = copy; }
+			Put(name, value);
+		}
+
 		/// <summary>Marks the item as filled by position (HZ and bc) rather than by name.</summary>
 		public void He(bool value) { indexed = value; }
 		public bool IsIndexed() { return indexed; }
+	}
+
+	/// <summary>Makes the items that operations fill.</summary>
+	internal static class ApiRequestFactory {
+		public static JsonWriter K() { return new JsonWriter(); }
+		public static JsonWriter CreateRow() { return new JsonWriter(); }
 	}
 }

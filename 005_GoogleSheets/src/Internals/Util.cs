@@ -132,6 +132,14 @@ namespace GoogleSheets {
 		/// <summary>A header cell on one line: line breaks become spaces.</summary>
 		public static object aV(string value) { return value == null ? null : value.Replace("\r\n", " ").Replace('\n', ' ').Replace('\r', ' '); }
 
+		/// <summary>Copies the values of one item into another; without overwrite a value already set stays.</summary>
+		public static void az(JsonWriter from, JsonWriter to, bool overwrite) {
+			if (from == null || to == null) return;
+			foreach (string name in from.HP()) {
+				if (overwrite || to.HG(name) == 0) to.SetRaw(name, from.GetRaw(name));
+			}
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);

@@ -1,0 +1,65 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The context an operation runs in: its input item, the output row it fills and pushes, the
+	/// rows pushed so far (or handed to a listener that takes rows), the objects shared by the
+	/// whole run and the log. Running another operation on an item gives it a context of its own
+	/// that shares the objects and the log.
+	/// </summary>
+	internal class RequestContext : IRequestContext {
+		private readonly JsonWriter input;
+		private readonly Hashtable objects;
+		private readonly List<KeyValuePair<string, object>> log;
+		private readonly object listener;
+		private readonly List<JsonWriter> rows = new List<JsonWriter>();
+		private JsonWriter current = new JsonWriter();
+
+		public RequestContext(JsonWriter input) : this(input, new Hashtable(StringComparer.OrdinalIgnoreCase), new List<KeyValuePair<string, object>>(), null) { }
+
+		private RequestContext(JsonWriter input, Hashtable objects, List<KeyValuePair<string, object>> log, object listener) {
+			this.input = input ?? new JsonWriter();
+			this.objects = objects;
+			this.log = log;
+			this.listener = listener;
+		}
+
+		public string HY(string name) { return input.Hr(name); }
+		public string aS(string name, int index) { return input.Yk(name, index); }
+		public void ar(string name, string value) { current.YT(name, value); }
+		public JsonWriter lG() { return input; }
+		public JsonWriter lM() { return current; }
+		public JsonWriter lo() { return new JsonWriter(); }
+		public object Hb(string name) { return objects[name]; }
+		public void ae(string name, object value) { objects[name] = value; }
+		public void aG(string title, object details) { log.Add(new KeyValuePair<string, object>(title, details)); }
+
+		/// <summary>Pushes the output row: a listener that takes rows gets it, otherwise it is kept.</summary>
+		public void le() {
+			JsonWriter row = current;
+			current = new JsonWriter();
+			IRowSource sink = listener as IRowSource;
+			if (sink != null) sink.ProcessRow(row);
+			else rows.Add(row);
+		}
+
+		/// <summary>The rows pushed so far.</summary>
+		public JsonWriter[] GetRows() { return rows.ToArray(); }
+
+		/// <summary>The log entries written so far (title and details).</summary>
+		public IList<KeyValuePair<string, object>> GetLog() { return log; }
+
+		private RequestContext Run(IApiMethod operation, JsonWriter item, object rowListener) {
+			RequestContext child = new RequestContext(item, objects, log, rowListener);
+			operation.Execute(child);
+			return child;
+		}
+
+		public void xV(IApiMethod operation, JsonWriter item, object listener) { Run(operation, item, listener); }
+		public JsonWriter[] ao(IApiMethod operation, JsonWriter item) { return Run(operation, item, null).GetRows(); }
+		public void aM(IApiMethod operation, JsonWriter item) { Run(operation, item, null); }
+		public JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener) { return Run(operation, item, listener).GetRows(); }
+	}
+}

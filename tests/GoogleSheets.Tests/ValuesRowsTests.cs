@@ -1,0 +1,65 @@
+using GoogleSheets;
+using Xunit;
+
+namespace GoogleSheets.Tests {
+	/// <summary>
+	/// Rows of a values response (/json/values: one list of cells a row) through the pipeline steps
+	/// that SheetsConnection puts in front of a SELECT: the column writer numbers and pads each row,
+	/// the keyed writer takes the first row as the header that names the columns.
+	/// </summary>
+	public class ValuesRowsTests {
+		private static JsonWriter ValuesRow(params string[] cells) {
+			JsonWriter row = new JsonWriter();
+			foreach (string cell in cells) row.YT("values#", cell);
+			return row;
+		}
+
+		private static JsonWriter[] Read(JsonWriter settings, params JsonWriter[] rows) {
+			RequestContext context = new RequestContext(settings);
+			ColumnWriter columns = new ColumnWriter();
+			KeyedRowWriter keyed = new KeyedRowWriter(new KeyIndexMap<string, string>());
+			columns.Initialize(context);
+			keyed.Initialize(context);
+			foreach (JsonWriter row in rows) {
+				columns.ProcessRow(row);
+				keyed.ProcessRow(row);
+			}
+			return rows;
+		}
+
+		[Fact]
+		public void HeaderRowNamesTheColumnsOfTheRowsAfterIt() {
+			JsonWriter settings = new JsonWriter();
+			settings.YT("header", "true");
+			settings.YT("NullValueMode", "ReadAsNull");
+			// The column set of the sheet: Id and the three columns.
+			settings.YT("transform:colcount", "4");
+			JsonWriter[] rows = Read(settings, ValuesRow("Name", "Age", "Name"), ValuesRow("Bob", "31", "Robert"), ValuesRow("Ann"));
+
+			JsonWriter bob = rows[1];
+			Assert.Equal("2", bob.Hr("id"));
+			Assert.Equal("Bob", bob.Hr("name"));
+			Assert.Equal("31", bob.Hr("Age"));
+			Assert.Equal("Robert", bob.Hr("name1"));
+
+			// A short row is padded to the column count with nulls (NullValueMode ReadAsNull).
+			JsonWriter ann = rows[2];
+			Assert.Equal("3", ann.Hr("id"));
+			Assert.Equal("Ann", ann.Hr("name"));
+			Assert.Null(ann.Hr("age"));
+			Assert.Equal(new[] { "rows@next", "id", "name", "age", "name1" }, ann.HP());
+		}
+
+		[Fact]
+		public void EmptyCellsReadAsEmptyTextWhenAskedTo() {
+			JsonWriter settings = new JsonWriter();
+			settings.YT("header", "true");
+			settings.YT("NullValueMode", "ReadAsEmpty");
+			settings.YT("transform:colcount", "4");
+			JsonWriter[] rows = Read(settings, ValuesRow("A", "B", "C"), ValuesRow("", "x"));
+			Assert.Equal("", rows[1].Hr("a"));
+			Assert.Equal("x", rows[1].Hr("b"));
+			Assert.Equal("", rows[1].Hr("c"));
+		}
+	}
+}
