@@ -1,4 +1,5 @@
 Imports System.Collections.Specialized
+Imports System.Windows.Forms
 Imports DP2010.Modules
 Imports Xunit
 Imports Microsoft.Office.Core
@@ -155,6 +156,26 @@ Public Class FunctionsTests
         Assert.Equal("Sales up", HyperlinkDisplayText(Value))
         Assert.False(IsHyperlink("Sales"))
         Assert.Equal("Sales", HyperlinkDisplayText("Sales"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Every dialog in the build opens: InitializeComponent reads its icon and pictures from the
+''' form's resources, and the dialogs take the product icon from My.Resources.
+''' </summary>
+Public Class FormResourcesTests
+
+    <Fact>
+    Public Sub EveryDialogOpensWithItsResources()
+        Dim Forms = GetType(DP2010.FormTip).Assembly.GetTypes().Where(Function(t) GetType(Form).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing).ToList
+        Assert.NotEmpty(Forms)
+        For Each FormType As Type In Forms
+            Using Dialog As Form = CType(Activator.CreateInstance(FormType), Form)
+                Assert.NotNull(Dialog.Icon)
+            End Using
+        Next
+        Assert.Equal(16, Global.DP2010.My.Resources.ProductIcon.Width)
     End Sub
 
 End Class
