@@ -15,6 +15,12 @@ namespace EvdeFen.Sql
             _value = new SqlValue(valueType, value);
         }
 
+        /// <summary>A literal of a ColumnInfo data type.</summary>
+        public SqlValueExpression(int dataType, object value)
+        {
+            _value = new SqlValue(dataType, value);
+        }
+
         public SqlValueExpression(SqlValue value)
         {
             _value = value ?? SqlValue.NULL;
