@@ -140,7 +140,7 @@ Public Class GoogleSheets
             sRet = sRet & Chr(10) & CInt(_RemoveLineFeeds)
             sRet = sRet & Chr(10) & CInt(_FilterData)
             ' The filter is encoded onto one line because Chr(10) separates the fields. The other
-            ' text fields are written as they are, so a line feed in the query name, calendar or
+            ' text fields are written as they are, so a line feed in the query name, spreadsheet or
             ' column selection would shift every later field.
             sRet = sRet & Chr(10) & EncodeSQLOneLine(_FilterString)
             sRet = sRet & Chr(10) & CInt(_FirstRowContainsFieldNames)
