@@ -156,6 +156,10 @@ namespace GoogleSheets {
 			values = copy;
 		}
 
+		/// <summary>A value by name (null when absent), and setting one: the named forms of Hr and YT.</summary>
+		public object GetEntry(string name) { return Hr(name); }
+		public void AddEntry(string name, string value) { YT(name, value); }
+
 		/// <summary>The value of a name as it is held (text, or a list of values).</summary>
 		internal object GetRaw(string name) { return ValueOf(name); }
 		internal void SetRaw(string name, object value) {

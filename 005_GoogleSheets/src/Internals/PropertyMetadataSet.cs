@@ -1,0 +1,40 @@
+using System;
+using System.Collections.Generic;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The connection properties as rows of sys_connection_props: each property is 11 entries of
+	/// the flat list ProviderSettings.GetPropertyMetadata builds (name, description, type, values,
+	/// default, category, required, value, session flag, sensitive flag, property name); AddRow
+	/// appends a session property in the same order.
+	/// </summary>
+	internal sealed class PropertyMetadataSet {
+		public const int DefaultFlags = 0;
+		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
+		private readonly List<JsonWriter> rows = new List<JsonWriter>();
+		private bool complete;
+
+		public PropertyMetadataSet(string[] metadata) {
+			for (int i = 0; i + Columns.Length <= metadata.Length; i += Columns.Length) {
+				string[] entries = new string[Columns.Length];
+				Array.Copy(metadata, i, entries, 0, Columns.Length);
+				AddRow(entries, DefaultFlags);
+			}
+			complete = false;
+		}
+
+		public void AddRow(string[] entries, int flags) {
+			if (complete) throw new InvalidOperationException("The property set is complete.");
+			JsonWriter row = new JsonWriter();
+			for (int i = 0; i < Columns.Length; i++) row.YT(Columns[i], i < entries.Length ? entries[i] : null);
+			rows.Add(row);
+		}
+
+		/// <summary>Ends the adding of rows.</summary>
+		public void Complete() { complete = true; }
+
+		public int Count() { return rows.Count; }
+		public JsonWriter GetRow(int index) { return rows[index]; }
+		public JsonWriter[] GetRows() { return rows.ToArray(); }
+	}
+}
