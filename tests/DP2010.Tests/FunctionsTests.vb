@@ -48,6 +48,30 @@ Public Class FunctionsTests
         Assert.Equal(0, Shp.Tags.Count)
     End Sub
 
+    ''' <summary>
+    ''' Slide scrolling: a slide scrolls when one of its data shapes is bound to a connection whose
+    ''' scrolling is switched on in the slide's settings.
+    ''' </summary>
+    <Fact>
+    Public Sub SlideScrollsThroughItsBoundTextbox()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        Dim Shp As PowerPoint.Shape = NewTextbox(Pres)
+        Dim Settings As New DP2010.Design.Textbox(Pres, Shp)
+        Settings.DataConnectionID = 4
+        Settings.RowNumber = 1
+
+        Dim Slide As New DP2010.Slide(Pres, 1)
+        Dim Scroll As New DP2010.Design.SlideDataConnection(Pres.Slides(1), 4)
+        Scroll.ScrollEnabled = True
+        Scroll.ScrollStep = 1
+        Slide.SlideDataConnections = New List(Of DP2010.Design.SlideDataConnection) From {Scroll}
+        Assert.Equal(4.0, Slide.MasterScrollingConnection.ID)
+        Assert.True(Slide.IsDataScrolling)
+
+        Settings.DataConnectionID = 5
+        Assert.False(Slide.IsDataScrolling)
+    End Sub
+
     <Fact>
     Public Sub NumericRuleLessThanColoursTheText()
         Dim Pres As PowerPoint.Presentation = Nothing
