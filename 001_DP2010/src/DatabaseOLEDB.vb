@@ -6,7 +6,7 @@ Public Class DatabaseOLEDB
         Get
             ' Each read builds a new connection from the stored id and the current text. The id is
             ' 0 if no connection was ever assigned.
-            Dim connection As New DP2010.DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id)
+            Dim connection As New DP2010.DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Connection, -1)
             With connection
                 .Type = enumConnectionTypes.OLEDB
                 .OLEDB.Provider = Provider

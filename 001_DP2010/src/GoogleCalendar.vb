@@ -38,7 +38,7 @@ Public Class GoogleCalendar
         Get
             ' Every read builds a new DataConnection from the current control values and fields.
             ' Changes made later on the dialog are not reflected in an object already returned.
-            DataConnection = New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id)
+            DataConnection = New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Query, -1)
             DataConnection.Type = enumConnectionTypes.GoogleCalendar
             DataConnection.GoogleCalendar.Calendar = Calendar
             DataConnection.GoogleCalendar.MinDays = MinDays

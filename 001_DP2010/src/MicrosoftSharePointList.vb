@@ -46,7 +46,7 @@ Public Class MicrosoftSharePointList
         Get
             ' Builds a new connection from the current control state and fields on every read.
             ' List is Nothing when no item is selected.
-            Return New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "") With {
+            Return New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Query, -1) With {
                         .Type = enumConnectionTypes.MicrosoftSharePoint,
                         .MicrosoftSharePoint = New DataProvider.MicrosoftSharePoint With {
                             .Server = Server,

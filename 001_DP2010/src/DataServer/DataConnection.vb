@@ -82,7 +82,7 @@ Namespace DataServer
         ''' parsed from their numeric values. The full tag, header included, is handed to the
         ''' provider constructor.
         ''' </summary>
-        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal ID As Double, Optional ByVal Tag As String = "", Optional ByVal Level As enumConnectionLevel = enumConnectionLevel.Connection, Optional ByVal ConnectionID As Double = -1)
+        Public Sub New(ByVal Presentation As PowerPoint.Presentation, ByVal ID As Double, ByVal Tag As String, ByVal Level As enumConnectionLevel, ByVal ConnectionID As Double)
             Dim Values() As String
             Dim Pres As Presentation
             _Presentation = Presentation
