@@ -29,7 +29,7 @@ namespace FacebookConnector
 			Run(true);
 		}
 
-		public void ParseIframeUrl(IParameterBag response)
+		public void CollectResult(IParameterBag response)
 		{
 			String body = response.wf("body");
 			if (!Strings.vN(body) && (body.IndexOf("<iframe src=") > -1))

@@ -75,7 +75,7 @@ namespace FacebookConnector
             ActiveRequest = new DeleteOperation();
         }
     }
-    public void AddResult(IParameterBag row) {
+    public void CollectResult(IParameterBag row) {
         IResultRow hd = ((IResultRowSource)(object)row).F();
         this.Rows.Add((object)hd);
     }

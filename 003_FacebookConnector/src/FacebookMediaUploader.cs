@@ -1,7 +1,6 @@
 using System;
 
 
-using mirorel;
 
 using System.Text;
 
@@ -21,7 +20,7 @@ namespace FacebookConnector
 
 	{
 
-		public void ExecuteUpload(IRequestContext context)
+		public void Execute(IRequestContext context)
 
 		{
 

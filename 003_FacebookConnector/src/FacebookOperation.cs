@@ -1183,7 +1183,7 @@ namespace FacebookConnector {
 		/// <summary>
 		/// Each row bag given to the sink is converted and appended to Rows.
 		/// </summary>
-		public void AddEntry(IParameterBag row) {
+		public void CollectResult(IParameterBag row) {
 			IResultRow entry = ((IResultRowSource)row).F();
 			this.Rows.Add(entry);
 		}

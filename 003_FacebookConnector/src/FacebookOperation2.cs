@@ -78,7 +78,7 @@ namespace FacebookConnector
                 throw MessageLocalizer.CreateException("InsertOperationException", "You must specify an AdAccountId to schedule a report.", new object[0]);
             }
         }
-        public void AddRow(IParameterBag entity)
+        public void CollectResult(IParameterBag entity)
         {
             IResultRow row = ((IResultRowSource)(object)entity).F();
             Rows.Add(row);

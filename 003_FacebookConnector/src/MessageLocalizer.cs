@@ -7,9 +7,7 @@ using System.Windows;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Linq;
-using cdata.core;
 using EvdeFen.Sql;
-using EvdeFen.Sql.Core;
 using System.Data.CData.Facebook;
 #pragma warning disable 109, 114, 219, 162, 628
 namespace FacebookConnector {

@@ -7,9 +7,7 @@ using System.Windows;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Linq;
-using cdata.core;
 using EvdeFen.Sql;
-using EvdeFen.Sql.Core;
 using System.Data.CData.Facebook;
 namespace FacebookConnector {
   class OperationBase : IOAuthProvider {

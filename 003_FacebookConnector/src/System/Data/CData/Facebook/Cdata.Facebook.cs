@@ -13,6 +13,7 @@ using System.Security.Permissions;
 using System.Globalization;
 
 namespace System.Data.CData.Facebook {
+#if FACEBOOK_OLDER_TRANSACTION // the older copy; FacebookTransaction.cs is built
   #region FacebookTransaction Class
 
   /// <summary>
@@ -108,6 +109,7 @@ namespace System.Data.CData.Facebook {
     }
   }
   #endregion
+#endif
 }
 namespace FacebookConnector {
 

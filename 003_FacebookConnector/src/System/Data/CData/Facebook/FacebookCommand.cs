@@ -455,13 +455,13 @@ namespace System.Data.CData.Facebook {
                         }
                     }
 
-					paramValue = new ProviderDateTime(dt);
+					paramValue = new global::EvdeFen.Sql.Date(dt);
 				}
 				else if(param.Value is TimeSpan) {
 					var ts = (TimeSpan)param.Value;
 					// A TimeSpan is passed as its tick count. For example, 1 hour is
 					// 36,000,000,000 ticks.
-					paramValue = new ProviderDateTime(ts.Ticks);
+					paramValue = new global::EvdeFen.Sql.Date(ts.Ticks);
 				}
 				else if(param.Value == DBNull.Value) {
 					paramValue = null;

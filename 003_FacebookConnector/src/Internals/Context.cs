@@ -1,0 +1,244 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+
+namespace FacebookConnector
+{
+	/// <summary>
+	/// A set of named values, each name holding one or more values (the inputs of an operation, an
+	/// output row): wf and wn read the first value, hJ one by index, iZ counts them, hQ sets the
+	/// value, mQ sets one by index, wK removes the name, wt gives them all.
+	/// </summary>
+	internal interface IParameterBag
+	{
+		string wf(string name);
+		string wn(string name);
+		string hJ(string name, int index);
+		int iZ(string name);
+		void hQ(string name, string value);
+		void mQ(string name, string value, int index);
+		void wK(string name);
+		Hashtable wt();
+	}
+
+	/// <summary>A row of named values: the IParameterBag that operations fill and results hold.</summary>
+	internal class ResultRow : IParameterBag
+	{
+		private readonly Dictionary<string, List<string>> values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+		private readonly List<string> order = new List<string>();
+
+		public string wf(string name)
+		{
+			return hJ(name, 0);
+		}
+
+		public string wn(string name)
+		{
+			return hJ(name, 0);
+		}
+
+		public string hJ(string name, int index)
+		{
+			List<string> list;
+			return name != null && values.TryGetValue(name, out list) && index >= 0 && index < list.Count ? list[index] : null;
+		}
+
+		public int iZ(string name)
+		{
+			List<string> list;
+			return name != null && values.TryGetValue(name, out list) ? list.Count : 0;
+		}
+
+		public void hQ(string name, string value)
+		{
+			List<string> list;
+			if (!values.TryGetValue(name, out list))
+			{
+				list = new List<string>();
+				values[name] = list;
+				order.Add(name);
+			}
+			list.Clear();
+			list.Add(value);
+		}
+
+		public void mQ(string name, string value, int index)
+		{
+			List<string> list;
+			if (!values.TryGetValue(name, out list))
+			{
+				list = new List<string>();
+				values[name] = list;
+				order.Add(name);
+			}
+			while (list.Count <= index)
+			{
+				list.Add(null);
+			}
+			list[index] = value;
+		}
+
+		public void wK(string name)
+		{
+			if (name != null && values.Remove(name))
+			{
+				order.RemoveAll(n => string.Equals(n, name, StringComparison.OrdinalIgnoreCase));
+			}
+		}
+
+		public Hashtable wt()
+		{
+			Hashtable table = new Hashtable(StringComparer.OrdinalIgnoreCase);
+			foreach (string name in order)
+			{
+				table[name] = hJ(name, 0);
+			}
+			return table;
+		}
+
+		/// <summary>The names in the order they were first set.</summary>
+		public string[] Names()
+		{
+			return order.ToArray();
+		}
+	}
+
+	/// <summary>
+	/// What an operation runs in: its inputs (wn, iZ, ew, iK), the item it fills (iX, eB, iL), the
+	/// rows it pushes (iU), the objects the caller shares by name (wh, we), and the runner of other
+	/// operations (eD pushes their rows here, eK returns them, wo runs one on this context).
+	/// </summary>
+	internal interface IRequestContext
+	{
+		string wn(string name);
+		int iZ(string name);
+		string ew(string name, int index);
+		IParameterBag iK();
+		IParameterBag iX();
+		void eB(string name, string value);
+		IParameterBag iL();
+		void iU();
+		object wh(string name);
+		object we(string name);
+		void wo(IRequestHandler handler);
+		void eD(IRequestHandler handler, IParameterBag inputs);
+		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
+	}
+
+	/// <summary>Runs operations with inputs: eD pushes their rows to the caller, eK returns them.</summary>
+	internal interface CommandRunner
+	{
+		void eD(IRequestHandler handler, IParameterBag inputs);
+		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
+	}
+
+	/// <summary>An operation: Execute runs it on a context, GetDescription tells its inputs and outputs.</summary>
+	internal interface IRequestHandler
+	{
+		void Execute(IRequestContext context);
+		string GetDescription();
+	}
+
+	/// <summary>Takes the rows an operation's request returns.</summary>
+	internal interface IResponseSink
+	{
+		void CollectResult(IParameterBag row);
+	}
+
+	/// <summary>
+	/// The context an operation runs in. Rows it pushes go to the sink given (the caller's rows),
+	/// or are kept when none is.
+	/// </summary>
+	internal class RequestContext : IRequestContext, CommandRunner
+	{
+		private readonly IParameterBag inputs;
+		private readonly IDictionary<string, object> objects;
+		private readonly List<IParameterBag> rows = new List<IParameterBag>();
+		private readonly RequestContext sink;
+		private ResultRow item = new ResultRow();
+
+		public RequestContext(IParameterBag inputs, IDictionary<string, object> objects) : this(inputs, objects, null)
+		{
+		}
+
+		private RequestContext(IParameterBag inputs, IDictionary<string, object> objects, RequestContext sink)
+		{
+			this.inputs = inputs ?? new ResultRow();
+			this.objects = objects ?? new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+			this.sink = sink;
+		}
+
+		/// <summary>The rows pushed to this context.</summary>
+		public List<IParameterBag> Rows()
+		{
+			return rows;
+		}
+
+		public void SetObject(string name, object value)
+		{
+			objects[name] = value;
+		}
+
+		public string wn(string name) { return inputs.wf(name); }
+		public int iZ(string name) { return inputs.iZ(name); }
+		public string ew(string name, int index) { return inputs.hJ(name, index); }
+		public IParameterBag iK() { return inputs; }
+		public IParameterBag iX() { return item; }
+		public void eB(string name, string value) { item.hQ(name, value); }
+		public IParameterBag iL() { return item; }
+
+		/// <summary>Pushes the item as a row and starts a new one.</summary>
+		public void iU()
+		{
+			if (sink != null)
+			{
+				sink.Push(item);
+			}
+			else
+			{
+				rows.Add(item);
+			}
+			item = new ResultRow();
+		}
+
+		private void Push(IParameterBag row)
+		{
+			if (sink != null)
+			{
+				sink.Push(row);
+			}
+			else
+			{
+				rows.Add(row);
+			}
+		}
+
+		public object wh(string name)
+		{
+			object value;
+			return name != null && objects.TryGetValue(name, out value) ? value : null;
+		}
+
+		public object we(string name)
+		{
+			return wh(name);
+		}
+
+		public void wo(IRequestHandler handler)
+		{
+			handler.Execute(this);
+		}
+
+		public void eD(IRequestHandler handler, IParameterBag inputs)
+		{
+			handler.Execute(new RequestContext(inputs, objects, this));
+		}
+
+		public IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs)
+		{
+			RequestContext child = new RequestContext(inputs, objects, null);
+			handler.Execute(child);
+			return child.rows.ToArray();
+		}
+	}
+}

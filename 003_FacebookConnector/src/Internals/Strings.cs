@@ -1,0 +1,163 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Text;
+
+namespace FacebookConnector
+{
+	/// <summary>The provider's string helpers (names as its callers use them).</summary>
+	internal static partial class Strings
+	{
+		/// <summary>A setting name as settings are stored: lower case, without spaces.</summary>
+		public static string NormalizeName(string name)
+		{
+			return name == null ? null : name.Replace(" ", "").ToLowerInvariant();
+		}
+
+		public static bool IsNullOrEmpty(string value)
+		{
+			return string.IsNullOrEmpty(value);
+		}
+
+		public static bool EqualsIgnoreCase(string a, string b)
+		{
+			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>Null or empty.</summary>
+		public static bool vN(string value)
+		{
+			return string.IsNullOrEmpty(value);
+		}
+
+		/// <summary>Equal without regard to case.</summary>
+		public static bool xh(string a, string b)
+		{
+			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>A boolean text ("true", "yes", "1"...), or the default when empty.</summary>
+		public static bool xj(string value, bool defaultValue)
+		{
+			if (string.IsNullOrEmpty(value))
+			{
+				return defaultValue;
+			}
+			string v = value.Trim().ToLowerInvariant();
+			return v == "true" || v == "yes" || v == "1" || v == "on";
+		}
+
+		/// <summary>An integer text, or the default when empty or not a number.</summary>
+		public static int xY(string value, int defaultValue)
+		{
+			int result;
+			return int.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out result) ? result : defaultValue;
+		}
+
+		public static int ParseInteger(string value)
+		{
+			return int.Parse(value, NumberStyles.Integer, CultureInfo.InvariantCulture);
+		}
+
+		public static bool IsNumeric(string value)
+		{
+			double d;
+			return !string.IsNullOrEmpty(value) && double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out d);
+		}
+
+		/// <summary>The message of an error.</summary>
+		public static string LT(Exception e)
+		{
+			return e == null ? "" : e.Message;
+		}
+
+		/// <summary>The value, or the default when it is null or empty.</summary>
+		public static string xU(string value, string defaultValue)
+		{
+			return string.IsNullOrEmpty(value) ? defaultValue : value;
+		}
+
+		/// <summary>Lower case.</summary>
+		public static string vH(string value)
+		{
+			return value == null ? null : value.ToLowerInvariant();
+		}
+
+		/// <summary>Trimmed.</summary>
+		public static string ww(string value)
+		{
+			return value == null ? null : value.Trim();
+		}
+
+		/// <summary>Starts with, optionally without regard to case.</summary>
+		public static bool DD(string value, string prefix, bool ignoreCase)
+		{
+			return value != null && value.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+		}
+
+		/// <summary>Splits on a character; trim removes the blanks around each part.</summary>
+		public static string[] DN(string value, bool trim, char separator)
+		{
+			if (value == null)
+			{
+				return new string[0];
+			}
+			string[] parts = value.Split(separator);
+			if (trim)
+			{
+				for (int i = 0; i < parts.Length; i++)
+				{
+					parts[i] = parts[i].Trim();
+				}
+			}
+			return parts;
+		}
+
+		/// <summary>Splits on a string.</summary>
+		public static string[] Lp(string value, string separator)
+		{
+			return value == null ? new string[0] : value.Split(new string[] { separator }, StringSplitOptions.None);
+		}
+
+		/// <summary>Splits on a character, dropping empty parts.</summary>
+		public static string[] LD(string value, char separator)
+		{
+			return value == null ? new string[0] : value.Split(new char[] { separator }, StringSplitOptions.RemoveEmptyEntries);
+		}
+
+		/// <summary>Replaces every occurrence.</summary>
+		public static string Dg(string value, string find, string replacement)
+		{
+			return value == null ? null : value.Replace(find, replacement);
+		}
+
+		/// <summary>Formats with {n} placeholders.</summary>
+		public static string LI(string format, string[] args)
+		{
+			return string.Format(CultureInfo.InvariantCulture, format, (object[])args);
+		}
+
+		/// <summary>URL-encodes a value (form and query values).</summary>
+		public static string vR(string value)
+		{
+			return value == null ? "" : Uri.EscapeDataString(value);
+		}
+
+		/// <summary>UTF-8 bytes of a text.</summary>
+		public static byte[] LA(string value)
+		{
+			return Encoding.UTF8.GetBytes(value ?? "");
+		}
+
+		/// <summary>An item list of an array.</summary>
+		public static ItemList<string> Lw(string[] values)
+		{
+			ItemList<string> list = new ItemList<string>();
+			foreach (string v in values)
+			{
+				list.Add(v);
+			}
+			return list;
+		}
+	}
+}
