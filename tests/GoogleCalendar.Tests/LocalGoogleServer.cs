@@ -54,6 +54,7 @@ namespace GoogleCalendar.Tests
             }
             catch (SocketException) { }
             catch (ObjectDisposedException) { }
+            catch (InvalidOperationException) { }
         }
 
         private void Handle(NetworkStream network)

@@ -44,6 +44,7 @@ namespace RSS.Tests
             }
             catch (SocketException) { }
             catch (ObjectDisposedException) { }
+            catch (InvalidOperationException) { }
         }
 
         private void Handle(NetworkStream stream)

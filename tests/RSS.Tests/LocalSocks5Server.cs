@@ -42,6 +42,7 @@ namespace RSS.Tests
             }
             catch (SocketException) { }
             catch (ObjectDisposedException) { }
+            catch (InvalidOperationException) { }
         }
 
         private void Handle(TcpClient client)
