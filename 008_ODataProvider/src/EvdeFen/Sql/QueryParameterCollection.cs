@@ -19,6 +19,11 @@ namespace EvdeFen.Sql
             return _items.Count;
         }
 
+        public int Count
+        {
+            get { return _items.Count; }
+        }
+
         public QueryParameter Get(int index)
         {
             return _items[index];
