@@ -94,7 +94,7 @@ namespace GoogleSheets {
 		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return GetDataAccess().GetProcedureParameters(catalog, schema, procedure); }
 
 		public object GetDbOption(DbOptions option) { return ConnectorConfiguration.optionBuilder.GetConfigAsObject(option); }
-		public void RegisterFunction(IFunction function) { FunctionRegistry.Register(function); }
+		public void RegisterFunction(EvdeFen.Sql.IFunction function) { FunctionRegistry.Register(function); }
 		public IFunctionResolver GetFunctionResolver(SqlStatement statement) { return FunctionRegistry.Resolver; }
 
 		public ILogger GetLogger() {
@@ -146,23 +146,23 @@ namespace GoogleSheets {
 	/// the connector's own, h), found by name without regard to case.
 	/// </summary>
 	internal static class FunctionRegistry {
-		private static readonly Dictionary<string, IFunction> functions = new Dictionary<string, IFunction>(StringComparer.OrdinalIgnoreCase);
+		private static readonly Dictionary<string, EvdeFen.Sql.IFunction> functions = new Dictionary<string, EvdeFen.Sql.IFunction>(StringComparer.OrdinalIgnoreCase);
 		public static readonly IFunctionResolver Resolver = new RegisteredFunctions();
 
-		public static void Register(IFunction function) {
+		public static void Register(EvdeFen.Sql.IFunction function) {
 			lock (functions) functions[function.GetName()] = function;
 		}
-		public static void h(IFunction function) { Register(function); }
+		public static void h(EvdeFen.Sql.IFunction function) { Register(function); }
 
 		private sealed class RegisteredFunctions : IFunctionResolver {
-			public IFunction ResolveFunction(SqlFormulaColumn formula) { return GetRegisteredFunction(formula.GetColumnName(), 0); }
-			public IFunction GetRegisteredFunction(string name, int searchOptions) {
-				IFunction f;
+			public EvdeFen.Sql.IFunction ResolveFunction(SqlFormulaColumn formula) { return GetRegisteredFunction(formula.GetColumnName(), 0); }
+			public EvdeFen.Sql.IFunction GetRegisteredFunction(string name, int searchOptions) {
+				EvdeFen.Sql.IFunction f;
 				lock (functions) return name != null && functions.TryGetValue(name, out f) ? f : null;
 			}
-			public void Register(IFunction function) { FunctionRegistry.Register(function); }
+			public void Register(EvdeFen.Sql.IFunction function) { FunctionRegistry.Register(function); }
 			public bool IsServerSideFunction(string tableName, SqlFormulaColumn formula) {
-				IFunction f = ResolveFunction(formula);
+				EvdeFen.Sql.IFunction f = ResolveFunction(formula);
 				return f != null && f.IsServerSideFunction();
 			}
 		}

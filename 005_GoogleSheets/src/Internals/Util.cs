@@ -140,6 +140,12 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>Whether the text is a number (digits with an optional sign and decimal point).</summary>
+		public static bool ao(string value) {
+			double number;
+			return value != null && value.Trim().Length > 0 && double.TryParse(value.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out number);
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
