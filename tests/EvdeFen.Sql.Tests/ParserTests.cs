@@ -233,6 +233,20 @@ namespace EvdeFen.Sql.Tests
         }
 
         [Fact]
+        public void CrossApplyDeclaresTheColumnsOfItsFunction()
+        {
+            string sql = "SELECT p.Id, j.Name FROM Posts p CROSS APPLY JSONTABLE(p.Data, '$.items') WITH (Name varchar(50) '$.name', Likes int '$.likes') AS j";
+            SqlQueryStatement select = ParseOk(sql).GetSelect();
+            SqlCrossApply apply = select.GetTable().GetCrossApply();
+            Assert.Equal("JSONTABLE", apply.GetFunction().GetColumnName());
+            Assert.Equal("$.likes", apply.GetColumnDef("likes").Path);
+            Assert.True(apply.DeclaresColumn(select.GetColumns().Get(1), true));
+            Assert.False(apply.DeclaresColumn(select.GetColumns().Get(0), false));
+            Assert.True(select.GetColumns().Get(1).GetTable().IsPseudoTable());
+            Assert.Equal("SELECT [p].[Id], [j].[Name] FROM [Posts] AS [p] CROSS APPLY JSONTABLE([p].[Data], '$.items') WITH ([Name] varchar(50) '$.name', [Likes] int '$.likes') AS [j]", select.ToString());
+        }
+
+        [Fact]
         public void WindowFunctionKeepsItsOverClause()
         {
             SqlFormulaColumn sum = Assert.IsType<SqlFormulaColumn>(ParseOk("SELECT SUM(x) OVER (PARTITION BY g ORDER BY d ROWS UNBOUNDED PRECEDING) FROM t").GetSelect().GetColumns().Get(0));

@@ -83,6 +83,8 @@ namespace EvdeFen.Sql
                     tokenizer.Expect(")");
                 }
             }
+            if (tokenizer.LookaheadToken2().Kind == TokenKind.Str)
+                definition.Path = tokenizer.NextToken().Value;
             while (true)
             {
                 if (tokenizer.Accept("PRIMARY"))

@@ -20,6 +20,8 @@ namespace EvdeFen.Sql
             set { IsAutoIncrement = value; }
         }
         public string DefaultValue;
+        /// <summary>Where a CROSS APPLY function finds the column's value (a JSON or XPath path), or null.</summary>
+        public string Path;
 
         public object Clone()
         {

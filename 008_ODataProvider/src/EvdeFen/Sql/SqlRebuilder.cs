@@ -421,6 +421,8 @@ namespace EvdeFen.Sql
                     sb.Append(')');
                 }
             }
+            if (definition.Path != null)
+                sb.Append(" '").Append(definition.Path.Replace("'", "''")).Append('\'');
             if (definition.IsKey)
                 sb.Append(" PRIMARY KEY");
             if (definition.IsAutoIncrement)
@@ -481,6 +483,7 @@ namespace EvdeFen.Sql
         private void WriteTable(StringBuilder sb, SqlTable table)
         {
             WriteTablePrimary(sb, table);
+            WriteCrossApply(sb, table.GetCrossApply());
             for (SqlJoin join = table.GetJoin(); join != null; join = join.GetTable().GetJoin())
             {
                 switch (join.GetJoinType())
@@ -508,11 +511,34 @@ namespace EvdeFen.Sql
                         break;
                 }
                 WriteTablePrimary(sb, join.GetTable());
+                WriteCrossApply(sb, join.GetTable().GetCrossApply());
                 if (join.GetCondition() != null)
                 {
                     sb.Append(" ON ");
                     WriteExpr(sb, join.GetCondition());
                 }
+            }
+        }
+
+        private void WriteCrossApply(StringBuilder sb, SqlCrossApply apply)
+        {
+            for (; apply != null; apply = apply.GetCrossApply())
+            {
+                sb.Append(" CROSS APPLY ");
+                WriteExpr(sb, apply.GetFunction());
+                if (apply.GetColumnDefinitions().Size() > 0)
+                {
+                    sb.Append(" WITH (");
+                    for (int i = 0; i < apply.GetColumnDefinitions().Size(); i++)
+                    {
+                        if (i > 0)
+                            sb.Append(", ");
+                        WriteColumnDefinition(sb, apply.GetColumnDefinitions().Get(i));
+                    }
+                    sb.Append(')');
+                }
+                if (apply.GetAlias() != null)
+                    sb.Append(" AS ").Append(Quote(apply.GetAlias()));
             }
         }
 

@@ -364,7 +364,14 @@ namespace EvdeFen.Sql
                 else if (_tok.Accept("FULL"))
                     joinType = ExpectJoin(JoinType.FULL);
                 else if (_tok.Accept("CROSS"))
+                {
+                    if (_tok.Accept("APPLY"))
+                    {
+                        ReadCrossApply(last);
+                        continue;
+                    }
                     joinType = ExpectJoin(JoinType.CROSS);
+                }
                 else if (_tok.Accept("NATURAL"))
                     joinType = ExpectJoin(JoinType.NATURAL);
                 else
@@ -379,6 +386,25 @@ namespace EvdeFen.Sql
                 last = joined;
             }
             return first;
+        }
+
+        /// <summary>function(args) [WITH (name type ['path'], ...)] [[AS] alias], CROSS APPLY already read.</summary>
+        private void ReadCrossApply(SqlTable table)
+        {
+            SqlFormulaColumn function = ReadFunction(ReadName());
+            SqlCollection<SqlColumnDefinition> columns = new SqlCollection<SqlColumnDefinition>();
+            if (_tok.Accept("WITH"))
+                ParseHelper.ParsingColumnDefinitionsInParentheses(_tok, columns);
+            SqlCrossApply apply = new SqlCrossApply(function, columns, ReadAlias(), null);
+            if (table.GetCrossApply() == null)
+            {
+                table.SetCrossApply(apply);
+                return;
+            }
+            SqlCrossApply last = table.GetCrossApply();
+            while (last.GetCrossApply() != null)
+                last = last.GetCrossApply();
+            last.SetCrossApply(apply);
         }
 
         private JoinType ExpectJoin(JoinType joinType)
@@ -780,7 +806,7 @@ namespace EvdeFen.Sql
             string name = parts[count - 1];
             string schema = count >= 2 ? parts[count - 2] : null;
             string catalog = count >= 3 ? parts[count - 3] : null;
-            return new SqlTable(catalog, schema, name);
+            return new SqlTable(catalog, schema, name).AsPseudo();
         }
 
         private SqlFormulaColumn ReadFunction(string name)

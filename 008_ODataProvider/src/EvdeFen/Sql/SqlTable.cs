@@ -16,6 +16,7 @@ namespace EvdeFen.Sql
         private SqlQueryStatement _query;
         private SqlFormulaColumn _tableValueFunction;
         private SqlCrossApply _crossApply;
+        private bool _pseudo;
 
         public SqlTable(string name) : this(null, null, name, null)
         {
@@ -164,6 +165,23 @@ namespace EvdeFen.Sql
             return _crossApply;
         }
 
+        internal void SetCrossApply(SqlCrossApply crossApply)
+        {
+            _crossApply = crossApply;
+        }
+
+        /// <summary>True for the table a column's qualifier names, which stands for no table of its own.</summary>
+        public bool IsPseudoTable()
+        {
+            return _pseudo;
+        }
+
+        internal SqlTable AsPseudo()
+        {
+            _pseudo = true;
+            return this;
+        }
+
         public void Accept(ISqlQueryVisitor visitor)
         {
             visitor.Visit(this);
@@ -177,12 +195,14 @@ namespace EvdeFen.Sql
 
         public object Clone()
         {
-            return new SqlTable(_catalog, _schema, _name, _alias,
+            SqlTable copy = new SqlTable(_catalog, _schema, _name, _alias,
                 _join == null ? null : (SqlJoin)_join.Clone(),
                 _nestedJoin == null ? null : (SqlTable)_nestedJoin.Clone(),
                 _query == null ? null : (SqlQueryStatement)_query.Clone(),
                 _tableValueFunction == null ? null : (SqlFormulaColumn)_tableValueFunction.Clone(),
-                _crossApply);
+                _crossApply == null ? null : (SqlCrossApply)_crossApply.Clone());
+            copy._pseudo = _pseudo;
+            return copy;
         }
 
         public override string ToString()
