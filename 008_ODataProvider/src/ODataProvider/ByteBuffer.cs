@@ -43,6 +43,9 @@ namespace ODataProvider
 		/// <summary>The content as text.</summary>
 		public string l() { return this.Text(); }
 
+		/// <summary>Replaces the content with the number as text.</summary>
+		public void l(long value) { this.SetText(value.ToString()); }
+
 		public override string ToString() { return this.Text(); }
 
 		/// <summary>The content as bytes.</summary>
@@ -141,6 +144,12 @@ namespace ODataProvider
 
 		/// <summary>Whether the text ends with the suffix.</summary>
 		public bool i(string suffix) { return this.Text().EndsWith(suffix, StringComparison.Ordinal); }
+
+		/// <summary>Whether the text is the other.</summary>
+		public bool X(string other) { return this.Text() == (other ?? ""); }
+
+		/// <summary>The text as an integer, 0 when it is none.</summary>
+		public int Y() { return this.F(); }
 
 		/// <summary>Whether the text equals the other, ignoring case.</summary>
 		public bool e(string other) { return string.Equals(this.Text(), other, StringComparison.OrdinalIgnoreCase); }

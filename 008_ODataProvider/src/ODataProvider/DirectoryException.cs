@@ -15,6 +15,11 @@ namespace ODataProvider
 			this.code = code;
 		}
 
+		public DirectoryException(string message) : base(message)
+		{
+			this.code = -1;
+		}
+
 		public DirectoryException(Exception inner) : base(inner == null ? "" : inner.Message, inner)
 		{
 			DirectoryException other = inner as DirectoryException;
@@ -23,5 +28,8 @@ namespace ODataProvider
 
 		/// <summary>The error code.</summary>
 		public int G() { return this.code; }
+
+		/// <summary>The error code.</summary>
+		public int O() { return this.code; }
 	}
 }

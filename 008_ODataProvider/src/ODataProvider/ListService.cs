@@ -77,19 +77,19 @@ namespace ODataProvider {
             this.ExecuteMethod(this.ListsService.l());
             path.O(resultPath.l());
             path.K("/List");
-            this.SelectNode(path.l());
+            ((SoapClientMessage)this).SelectNode(path.l());
             this.itemCount = this.GetIntResult("ItemCount");
             path.K("/Fields");
-            this.SelectNode(path.l());
+            ((SoapClientMessage)this).SelectNode(path.l());
             this.fields.Clear();
-            int count = this.GetItemCount();
+            int count = ((SoapClientMessage)this).GetItemCount();
             for(int index = 0; index < count; index = index+1) {
                 QueryOptions field = new QueryOptions();
                 path.O(resultPath.l());
                 path.K("/List/Fields/[");
                 path.P(index + 1);
                 path.K("]");
-                this.SelectNode(path.l());
+                ((SoapClientMessage)this).SelectNode(path.l());
                 field.SetName(this.GetResultString("ColName"));
                 field.SetTitle(this.GetResultString("Type"));
                 field.SetLabel(this.GetResultString("Name"));
@@ -104,43 +104,43 @@ namespace ODataProvider {
                 field.SetPageSize(2);
                 field.SetEmail(base.GetCurrentPath());
                 path.K("/Default");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     field.SetOwner(base.GetCurrentNodeName());
                 }
                 this.fields.Add(field);
                 this.ForwardListField(field.Title(), field.Label(), field.Key(), field.IsVisible(), field.Name());
             }
             resultPath.K("/List/RegionalSettings");
-            if (this.HasNode(resultPath.l())) {
+            if (((SoapClientMessage)this).HasNode(resultPath.l())) {
                 path.O(resultPath.l());
                 path.K("/Language");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     this.regionalLanguage = ((MimeContext)this).m(this.GetResultValue());
                 }
                 path.O(resultPath.l());
                 path.K("/Locale");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     this.regionalLocale = ((MimeContext)this).m(this.GetResultValue());
                 }
                 path.O(resultPath.l());
                 path.K("/CalendarType");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     this.regionalCalendarType = ((MimeContext)this).m(this.GetResultValue());
                 }
                 path.O(resultPath.l());
                 path.K("/TimeZone");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     this.regionalTimeZone = ((MimeContext)this).m(this.GetResultValue());
                 }
                 path.O(resultPath.l());
                 path.K("/SortOrder");
-                if (this.HasNode(path.l())) {
-                    this.SelectNode(path.l());
+                if (((SoapClientMessage)this).HasNode(path.l())) {
+                    ((SoapClientMessage)this).SelectNode(path.l());
                     this.regionalSortOrder = ((MimeContext)this).m(this.GetResultValue());
                 }
             }
@@ -155,8 +155,8 @@ namespace ODataProvider {
             this.ExecuteMethod(this.ListsService.l());
             path.O(resultPath.l());
             path.K("/Lists");
-            this.SelectNode(path.l());
-            int count = this.GetItemCount();
+            ((SoapClientMessage)this).SelectNode(path.l());
+            int count = ((SoapClientMessage)this).GetItemCount();
             if(this.storeListsList) {
                 this.listIds.b();
                 this.listTypes.b();
@@ -173,7 +173,7 @@ namespace ODataProvider {
                 path.K("/Lists/[");
                 path.P(index + 1);
                 path.K("]");
-                this.SelectNode(path.l());
+                ((SoapClientMessage)this).SelectNode(path.l());
                 hidden.O(this.GetResultString("Hidden"));
                 if(this.includeHidden || hidden.e("false")) {
                     string id = this.GetResultString("ID");
@@ -211,14 +211,14 @@ namespace ODataProvider {
             this.ExecuteMethod(this.WebsService.l());
             path.O(resultPath.l());
             path.K("/Webs");
-            this.SelectNode(path.l());
-            int count = this.GetItemCount();
+            ((SoapClientMessage)this).SelectNode(path.l());
+            int count = ((SoapClientMessage)this).GetItemCount();
             for(int index = 0; index < count; index = index+1) {
                 path.O(resultPath.l());
                 path.K("/Webs/[");
                 path.P(index + 1);
                 path.K("]");
-                this.SelectNode(path.l());
+                ((SoapClientMessage)this).SelectNode(path.l());
                 this.ForwardWeb(this.GetResultString("Title"), this.GetResultString("Url"));
             }
             this.qq();
@@ -231,14 +231,14 @@ namespace ODataProvider {
             this.ExecuteMethod(this.WebsService.l());
             path.O(resultPath.l());
             path.K("/ListTemplates");
-            this.SelectNode(path.l());
-            int count = this.GetItemCount();
+            ((SoapClientMessage)this).SelectNode(path.l());
+            int count = ((SoapClientMessage)this).GetItemCount();
             for(int index = 0; index < count; index = index+1) {
                 path.O(resultPath.l());
                 path.K("/ListTemplates/[");
                 path.P(index + 1);
                 path.K("]");
-                this.SelectNode(path.l());
+                ((SoapClientMessage)this).SelectNode(path.l());
                 this.ForwardListTemplate(this.GetResultString("Name"), this.GetResultString("DisplayName"), this.GetResultString("Type"), this.GetResultString("Description"));
             }
             this.qq();

@@ -757,19 +757,21 @@ public void OnEndElement(string s, string s1, string s2, bool b) {
 }
 public void OnIgnorableWhitespace(string s) {
 }
-public void OnMeta(string s, string[] obj) {
+public void OnEvalEntity(string s, string[] obj) {
 }
-public void OnPI(string s) {
+public void OnProcessingInstruction(string s) {
 }
-public void OnSpecialSection(string s) {
+public void OnSpecialSection(string s, string s1) {
 }
-public void OnEvalEntity(string s) {
+public void OnMeta(string s) {
 }
 public void OnStartPrefixMapping(string s, string s1) {
 }
 public void OnStartElement(string s, string s1, string s2, bool b) {
 }
-public void OnEndPrefixMapping(string s, string s1) {
+public void OnEndPrefixMapping(string s) {
+}
+public void OnError(int i, string s) {
 }
 public void SelectXPath(string newpath) {
 xmlParser.ValidateXPath(newpath);

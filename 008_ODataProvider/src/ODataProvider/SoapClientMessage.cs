@@ -46,7 +46,7 @@ namespace ODataProvider
 			}
 			if (parameter.r("MethodNamespacePrefix"))
 			{
-				if (!parameter.m())
+				if (parameter.m())
 				{
 					return this.methodNamespacePrefix;
 				}
@@ -54,7 +54,7 @@ namespace ODataProvider
 			}
 			else if (parameter.r("EncodingStyleNamespacePrefix"))
 			{
-				if (!parameter.m())
+				if (parameter.m())
 				{
 					return this.encodingStyleNamespacePrefix;
 				}
@@ -70,7 +70,7 @@ namespace ODataProvider
 			}
 			else if (parameter.r("MethodAttributes"))
 			{
-				if (!parameter.m())
+				if (parameter.m())
 				{
 					return this.methodAttributes;
 				}
@@ -78,7 +78,7 @@ namespace ODataProvider
 			}
 			else if (parameter.r("ParseResponse"))
 			{
-				if (!parameter.m())
+				if (parameter.m())
 				{
 					return string.Concat(this.parseResponse);
 				}
@@ -539,7 +539,7 @@ namespace ODataProvider
 			buffer.r(this.methodName);
 			if (this.methodUri.Length > 0)
 			{
-				buffer.r("");
+				buffer.r(" xmlns");
 				if (this.methodNamespacePrefix.Length > 0)
 				{
 					buffer.r(":" + this.methodNamespacePrefix);
@@ -702,9 +702,9 @@ namespace ODataProvider
 					result = "";
 				}
 			}
-			else if (this.xmlParser.ExistsNode(""))
+			else if (this.xmlParser.ExistsNode("/Envelope/Body/Fault/faultstring"))
 			{
-				this.xmlParser.ValidateXPath("");
+				this.xmlParser.ValidateXPath("/Envelope/Body/Fault/faultstring");
 				result = this.xmlParser.GetNodeText();
 			}
 			else

@@ -17,6 +17,9 @@ namespace ODataProvider
 		/// <summary>The number of entries.</summary>
 		public int G() { return this.items.Count; }
 
+		/// <summary>Sets the entry at the index.</summary>
+		public void b(int index, string value) { this.items[index] = value; }
+
 		/// <summary>Adds a text entry.</summary>
 		public void d(string value) { this.items.Add(value); }
 

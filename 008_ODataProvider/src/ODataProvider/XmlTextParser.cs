@@ -2218,22 +2218,22 @@ namespace ODataProvider
 
     public void OnText( String inText )
     {
-      if ( target != null ) { target.Mt( inText ); }
+      if ( target != null ) { target.OnCharacters( inText ); }
     }
 
     public void OnNamespaceDeclaration( String prefix, String uri )
     {
-      if ( target != null ) { target.Ik( prefix, uri ); }
+      if ( target != null ) { target.OnStartPrefixMapping( prefix, uri ); }
     }
 
     public void OnEndNamespace( String evt )
     {
-      if ( target != null ) { target.MM( evt ); }
+      if ( target != null ) { target.OnEndPrefixMapping( evt ); }
     }
 
     public void OnWhitespace( String inText )
     {
-      if ( target != null ) { target.Mo( inText ); }
+      if ( target != null ) { target.OnIgnorableWhitespace( inText ); }
     }
 
     /// <summary>
@@ -2246,7 +2246,7 @@ namespace ODataProvider
       if ( target != null )
       {
         temp = new String[] { sb.GetText() };
-        target.If( entityName, temp ) ;
+        target.OnEvalEntity( entityName, temp ) ;
         sb.Truncate( 0 ) ;
         sb.Append(temp[0]);
       }
@@ -2254,12 +2254,12 @@ namespace ODataProvider
 
     public void OnStartElement( String namespaceUri, String localName, String qualifiedName, Boolean isEmpty )
     {
-      if ( target != null ) { target.xR( namespaceUri, localName, qualifiedName, isEmpty ); }
+      if ( target != null ) { target.OnStartElement( namespaceUri, localName, qualifiedName, isEmpty ); }
     }
 
     public void OnEndElement( String namespaceUri, String localName, String qualifiedName, Boolean isEmpty )
     {
-      if ( target != null ) { target.xy( namespaceUri, localName, qualifiedName, isEmpty ); }
+      if ( target != null ) { target.OnEndElement( namespaceUri, localName, qualifiedName, isEmpty ); }
     }
 
     public void OnAttributeChanged( String name, String value ) {
@@ -2267,28 +2267,28 @@ namespace ODataProvider
 
     public void OnXmlDeclaration( String text )
     {
-      if ( target != null ) { target.MR( text ) ; }
+      if ( target != null ) { target.OnMeta( text ) ; }
     }
 
     public void OnComment( String text )
     {
-      if ( target != null ) { target.Mk( text ) ; }
+      if ( target != null ) { target.OnComment( text ) ; }
     }
 
     public void OnTextNode( String name, String text )
     {
-      if ( target != null ) { target.It( name, text ); }
+      if ( target != null ) { target.OnSpecialSection( name, text ); }
     }
 
     public void OnDeclaration( String text )
     {
-      if ( target != null ) { target.My( text ) ; }
+      if ( target != null ) { target.OnProcessingInstruction( text ) ; }
     }
 
     #endregion XMLDataDocument Utility methods.
     public override void ReportError(int code, String message)
     {
-      if (target != null) { target.Cp(code, message); }
+      if (target != null) { target.OnError(code, message); }
     }
     #endregion Private implementation code. (alphabetical)
   }

@@ -1,0 +1,96 @@
+using System;
+using System.IO;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The byte stream the protocol components read and write through: a memory stream, or the
+	/// file or array stream a subclass opens.
+	/// </summary>
+	internal class ByteStream : IDisposable
+	{
+		protected internal Stream stream;
+
+		public ByteStream() { this.stream = new MemoryStream(); }
+
+		public ByteStream(Stream stream) { this.stream = stream; }
+
+		/// <summary>Reads up to count bytes; the number read, 0 at the end.</summary>
+		public int gC(byte[] buffer, int offset, int count) { return this.stream.Read(buffer, offset, count); }
+
+		/// <summary>Reads up to count bytes; the number read, 0 at the end.</summary>
+		public int ReadBuffer(byte[] buffer, int offset, int count) { return this.gC(buffer, offset, count); }
+
+		/// <summary>Reads into the whole buffer; the number read.</summary>
+		public int Read(byte[] buffer) { return this.gC(buffer, 0, buffer.Length); }
+
+		/// <summary>Reads into the whole buffer; the number read.</summary>
+		public int MJ(byte[] buffer) { return this.Read(buffer); }
+
+		/// <summary>Reads a byte, -1 at the end.</summary>
+		public int ReadByte() { return this.stream.ReadByte(); }
+
+		/// <summary>Writes count bytes.</summary>
+		public void gI(byte[] buffer, int offset, int count) { this.stream.Write(buffer, offset, count); }
+
+		/// <summary>The position.</summary>
+		public long MU() { return this.stream.Position; }
+
+		/// <summary>Moves to the position.</summary>
+		public void Seek(long position) { this.stream.Position = position; }
+
+		/// <summary>The bytes of a memory stream.</summary>
+		protected byte[] ToArray()
+		{
+			MemoryStream memory = this.stream as MemoryStream;
+			return memory != null ? memory.ToArray() : MimeContext.l;
+		}
+
+		/// <summary>Closes the stream.</summary>
+		public void ME() { this.Close(); }
+
+		/// <summary>Closes the stream.</summary>
+		public void Close() { this.stream.Close(); }
+
+		public void Dispose() { this.Close(); }
+	}
+
+	/// <summary>A file by its path.</summary>
+	internal sealed class FileProbe
+	{
+		private string path;
+
+		public FileProbe(string path) { this.path = path; }
+
+		/// <summary>Creates the file, empty.</summary>
+		public static FileProbe a(string path)
+		{
+			File.Create(path).Close();
+			return new FileProbe(path);
+		}
+
+		/// <summary>Opens a file.</summary>
+		public static Stream Open(string path, FileMode mode, FileAccess access, FileShare share) { return new FileStream(path, mode, access, share); }
+
+		/// <summary>The path as given.</summary>
+		public string GetPath() { return this.path; }
+
+		/// <summary>The full path.</summary>
+		public string GetFullPath() { return Path.GetFullPath(this.path); }
+
+		/// <summary>The length in bytes.</summary>
+		public long q() { return new FileInfo(this.path).Length; }
+
+		/// <summary>Whether the file exists.</summary>
+		public bool Y() { return File.Exists(this.path); }
+
+		/// <summary>Deletes the file.</summary>
+		public void V() { File.Delete(this.path); }
+	}
+
+	/// <summary>Array copy in the components' form.</summary>
+	internal static class ArrayCopy
+	{
+		public static void e(Array source, int sourceIndex, Array target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
+	}
+}

@@ -1,0 +1,92 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+
+namespace ODataProvider
+{
+	/// <summary>Byte and text helpers of the protocol components.</summary>
+	internal static class ByteUtils
+	{
+		/// <summary>Whether two texts are equal, case ignored.</summary>
+		public static bool Hv(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
+
+		/// <summary>Whether the text is null or empty.</summary>
+		public static bool sr(string text) { return string.IsNullOrEmpty(text); }
+
+		/// <summary>Whether the text is null or empty.</summary>
+		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
+
+		/// <summary>UTF-8 bytes as text.</summary>
+		public static string JY(byte[] bytes) { return bytes == null ? "" : Encoding.UTF8.GetString(bytes); }
+
+		/// <summary>UTF-8 bytes as text.</summary>
+		public static string ToText(byte[] bytes) { return JY(bytes); }
+
+		/// <summary>The text as it is.</summary>
+		public static string ToText(string text) { return text ?? ""; }
+
+		/// <summary>The text as UTF-8 bytes.</summary>
+		public static byte[] JW(string text) { return text == null ? MimeContext.l : Encoding.UTF8.GetBytes(text); }
+
+		/// <summary>The text as UTF-8 bytes.</summary>
+		public static byte[] JN(string text) { return JW(text); }
+
+		/// <summary>The text as UTF-8 bytes.</summary>
+		public static byte[] Jc(string text) { return JW(text); }
+
+		/// <summary>The text as it is.</summary>
+		public static string Ji(string text) { return text ?? ""; }
+
+		/// <summary>UTF-8 bytes as text.</summary>
+		public static string Ji(byte[] bytes) { return JY(bytes); }
+
+		/// <summary>The text as UTF-8 bytes.</summary>
+		public static byte[] ToBytes(string text) { return JW(text); }
+
+		/// <summary>The text as UTF-8 bytes.</summary>
+		public static byte[] GetBytes(string text) { return JW(text); }
+
+		/// <summary>The text encoding the components use.</summary>
+		public static Encoding GetEncoding() { return Encoding.UTF8; }
+
+		/// <summary>The text in the named encoding.</summary>
+		public static byte[] DeriveBytes(string text, string encodingName)
+		{
+			Encoding encoding = string.IsNullOrEmpty(encodingName) ? Encoding.UTF8 : Encoding.GetEncoding(encodingName);
+			return encoding.GetBytes(text ?? "");
+		}
+
+		/// <summary>A copy of count bytes from offset.</summary>
+		public static byte[] a(byte[] bytes, int offset, int count)
+		{
+			byte[] result = new byte[count];
+			Array.Copy(bytes, offset, result, 0, count);
+			return result;
+		}
+
+		/// <summary>A hexadecimal number's value.</summary>
+		public static int Jm(string hex) { return Convert.ToInt32(hex, 16); }
+
+		/// <summary>The text from start up to end.</summary>
+		public static string Substring(string text, int start, int end) { return text.Substring(start, end - start); }
+
+		/// <summary>Splits the text at the separator, trimming the parts and dropping empty ones as asked.</summary>
+		public static string[] Split(string text, string separator, bool trim, bool removeEmpty)
+		{
+			List<string> parts = new List<string>();
+			foreach (string part in (text ?? "").Split(new string[] { separator }, StringSplitOptions.None))
+			{
+				string value = trim ? part.Trim() : part;
+				if (removeEmpty && value.Length == 0) continue;
+				parts.Add(value);
+			}
+			return parts.ToArray();
+		}
+
+		/// <summary>Trims the characters from both ends.</summary>
+		public static string TrimChars(string text, char[] chars) { return (text ?? "").Trim(chars); }
+
+		/// <summary>A new GUID as text.</summary>
+		public static string NewGuid() { return Guid.NewGuid().ToString(); }
+	}
+}

@@ -1,0 +1,119 @@
+using System;
+using System.Text;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The base of the part's protocol components (the XML parser, the HTTP and SOAP clients):
+	/// text encoding, configuration settings by name, the error held until the operation ends, and
+	/// small text helpers.
+	/// </summary>
+	internal class MimeContext : IDisposable
+	{
+		/// <summary>No bytes.</summary>
+		public static readonly byte[] l = new byte[0];
+
+		/// <summary>No bytes.</summary>
+		public static readonly byte[] EmptyBytes = l;
+
+		/// <summary>The error raised during the current operation, thrown when it ends.</summary>
+		protected internal DirectoryException C;
+
+		/// <summary>The owner the component reports to, and its options.</summary>
+		protected internal object owner;
+		protected internal object options;
+
+		/// <summary>The lock held while an operation changes the component's state.</summary>
+		protected internal object dxf = new object();
+
+		/// <summary>The charset the component's text is read and written in.</summary>
+		protected internal CharsetSetting v = new CharsetSetting();
+
+		private Encoding encoding = Encoding.UTF8;
+
+		public MimeContext() { }
+
+		public MimeContext(object options) { this.options = options; }
+
+		public MimeContext(object owner, object options)
+		{
+			this.owner = owner;
+			this.options = options;
+		}
+
+		/// <summary>The options the component was made with.</summary>
+		public object GetContext() { return this.options; }
+
+		/// <summary>Sets the text encoding by name.</summary>
+		public void h(string encodingName)
+		{
+			try { this.encoding = Encoding.GetEncoding(encodingName); }
+			catch (ArgumentException) { throw new DirectoryException(202, "Unknown encoding: " + encodingName); }
+		}
+
+		/// <summary>The text encoding.</summary>
+		public Encoding GetTextEncoding() { return this.encoding; }
+
+		/// <summary>Reads or writes a setting by name; the base knows none and answers "".</summary>
+		protected internal virtual string GetOption(IParameterSource setting) { return ""; }
+
+		/// <summary>Reads or writes a setting given as "Name" or "Name=value".</summary>
+		public string Config(string setting) { return this.GetOption(new IParameterSource(setting)); }
+
+		/// <summary>Clears the component's state.</summary>
+		public virtual void Reset(bool finalizing) { this.C = null; }
+
+		/// <summary>Reports a recoverable error; the base ignores it.</summary>
+		public virtual void ReportError(int code, string message) { }
+
+		/// <summary>Holds the error until the operation ends.</summary>
+		public void N(Exception error)
+		{
+			if (error == null) { this.C = null; return; }
+			if (this.C == null) this.C = error as DirectoryException ?? new DirectoryException(error);
+		}
+
+		/// <summary>Throws the held error, if any.</summary>
+		public void qq()
+		{
+			DirectoryException error = this.C;
+			this.C = null;
+			if (error != null) throw error;
+		}
+
+		/// <summary>The text as an integer, 0 when it is none.</summary>
+		public int m(string text)
+		{
+			int value;
+			return int.TryParse((text ?? "").Trim(), out value) ? value : 0;
+		}
+
+		/// <summary>Compares two texts, case ignored (0 when equal).</summary>
+		public int Y(string first, string second) { return string.Compare(first ?? "", second ?? "", StringComparison.OrdinalIgnoreCase); }
+
+		/// <summary>Compares two texts, case ignored (0 when equal).</summary>
+		public int a(string first, string second) { return this.Y(first, second); }
+
+		/// <summary>The length of the text, 0 for null.</summary>
+		public int r(string text) { return text == null ? 0 : text.Length; }
+
+		public void Dispose() { this.Dispose(true); }
+
+		public virtual void Dispose(bool disposing) { }
+	}
+
+	/// <summary>A charset by name.</summary>
+	internal sealed class CharsetSetting
+	{
+		private string name = "UTF-8";
+
+		/// <summary>Sets the charset.</summary>
+		public void Y(string value) { this.name = string.IsNullOrEmpty(value) ? "UTF-8" : value; }
+
+		/// <summary>The charset's name.</summary>
+		public string GetName() { return this.name; }
+
+		/// <summary>The charset's encoding.</summary>
+		public Encoding GetEncoding() { return Encoding.GetEncoding(this.name); }
+	}
+}

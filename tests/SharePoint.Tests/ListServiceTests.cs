@@ -1,0 +1,51 @@
+using System;
+using System.Collections.Generic;
+using ODataProvider;
+using Xunit;
+
+namespace SharePoint.Tests
+{
+    /// <summary>
+    /// The Lists.asmx client against the local SharePoint service: the SOAP request it builds and
+    /// the lists it reads back from the response.
+    /// </summary>
+    public class ListServiceTests
+    {
+        private sealed class Lists : ListCallback
+        {
+            public readonly List<string[]> Rows = new List<string[]>();
+            public void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
+            {
+                Rows.Add(new[] { id, serverTemplate.ToString(), baseType.ToString(), title, description, created, modified, itemCount.ToString(), defaultViewUrl });
+            }
+            public void xM(string type, string name, string displayName, bool required, string columnName) { }
+            public void xM(string name, string displayName, string type, string description) { }
+            public void ID(string title, string url) { }
+            public void Iv(int code, string message) { }
+        }
+
+        [Fact]
+        public void GetListCollectionPostsTheSoapRequestAndReadsTheLists()
+        {
+            using (LocalSharePointServer server = new LocalSharePointServer())
+            {
+                server.Lists["Tasks"] = new List<Dictionary<string, string>> { new Dictionary<string, string> { { "ID", "1" }, { "Title", "Write" } } };
+                server.Lists["Contacts & Partners"] = new List<Dictionary<string, string>>();
+                Lists lists = new Lists();
+                ListService client = new ListService(lists, new object());
+                client.SetSiteUrl(server.Url);
+                client.SetState(4);
+
+                client.SendMessage();
+
+                LocalSharePointServer.Request request = Assert.Single(server.Requests);
+                Assert.Equal("/sites/test/_vti_bin/Lists.asmx", request.Path);
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/GetListCollection", request.SoapAction);
+                Assert.True(request.Body.Contains(":Body><GetListCollection"), request.Body);
+                Assert.Equal(2, lists.Rows.Count);
+                Assert.Equal(new[] { "{00000001-0000-0000-0000-000000000000}", "100", "0", "Tasks", "The Tasks list", "20240101 10:00:00", "20240102 11:00:00", "1", "/sites/test/Lists/Tasks/AllItems.aspx" }, lists.Rows[0]);
+                Assert.Equal("Contacts & Partners", lists.Rows[1][3]);
+            }
+        }
+    }
+}

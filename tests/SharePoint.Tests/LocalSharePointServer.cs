@@ -1,0 +1,133 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Security;
+using System.Text;
+using System.Threading;
+
+namespace SharePoint.Tests
+{
+    /// <summary>
+    /// A small SharePoint SOAP service on 127.0.0.1 for the tests: it holds lists (title, id, rows
+    /// of fields) and answers Lists.asmx GetListCollection with them and GetListItems with the rows
+    /// of the named list. It records each request (path, SOAPAction, body).
+    /// </summary>
+    internal sealed class LocalSharePointServer : IDisposable
+    {
+        internal sealed class Request
+        {
+            public string Path;
+            public string SoapAction;
+            public string Body;
+        }
+
+        private readonly HttpListener listener = new HttpListener();
+        private readonly Thread thread;
+        public readonly List<Request> Requests = new List<Request>();
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Lists = new Dictionary<string, List<Dictionary<string, string>>>();
+        public readonly string Url;
+
+        public LocalSharePointServer()
+        {
+            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            Url = "http://127.0.0.1:" + port + "/sites/test/";
+            listener.Prefixes.Add("http://127.0.0.1:" + port + "/");
+            listener.Start();
+            thread = new Thread(Serve) { IsBackground = true };
+            thread.Start();
+        }
+
+        private void Serve()
+        {
+            while (listener.IsListening)
+            {
+                HttpListenerContext context;
+                try { context = listener.GetContext(); }
+                catch (Exception) { return; }
+                try { Handle(context); }
+                catch (Exception) { }
+            }
+        }
+
+        private void Handle(HttpListenerContext context)
+        {
+            string body;
+            using (StreamReader reader = new StreamReader(context.Request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
+            Request request = new Request { Path = context.Request.Url.AbsolutePath, SoapAction = context.Request.Headers["SOAPAction"], Body = body };
+            lock (Requests) Requests.Add(request);
+            string action = (request.SoapAction ?? "").Trim('"');
+            string method = action.Substring(action.LastIndexOf('/') + 1);
+            string result;
+            int status = 200;
+            if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
+            else if (method == "GetListCollection") result = ListCollection();
+            else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), out status);
+            else { status = 500; result = Fault("Unknown method " + method); }
+            byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
+            context.Response.StatusCode = status;
+            context.Response.ContentType = "text/xml; charset=utf-8";
+            context.Response.ContentLength64 = data.Length;
+            context.Response.OutputStream.Write(data, 0, data.Length);
+            context.Response.Close();
+        }
+
+        private string ListCollection()
+        {
+            StringBuilder xml = new StringBuilder("<Lists>");
+            int n = 0;
+            foreach (KeyValuePair<string, List<Dictionary<string, string>>> list in Lists)
+            {
+                n++;
+                xml.Append("<List DocTemplateUrl=\"\" DefaultViewUrl=\"/sites/test/Lists/" + Esc(list.Key) + "/AllItems.aspx\" ID=\"{0000000" + n + "-0000-0000-0000-000000000000}\" Title=\"" + Esc(list.Key)
+                    + "\" Description=\"The " + Esc(list.Key) + " list\" ServerTemplate=\"100\" BaseType=\"0\" Created=\"20240101 10:00:00\" Modified=\"20240102 11:00:00\" ItemCount=\"" + list.Value.Count + "\" Hidden=\"False\" />");
+            }
+            return xml.Append("</Lists>").ToString();
+        }
+
+        private string ListItems(string listName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> rows;
+            if (!Lists.TryGetValue(listName, out rows)) { status = 500; return Fault("List does not exist."); }
+            StringBuilder xml = new StringBuilder("<listitems xmlns:s=\"uuid:BDC6E3F0-6DA3-11d1-A2A3-00AA00C14882\" xmlns:dt=\"uuid:C2F41010-65B3-11d1-A29F-00AA00C14882\" xmlns:rs=\"urn:schemas-microsoft-com:rowset\" xmlns:z=\"#RowsetSchema\"><rs:data ItemCount=\"" + rows.Count + "\">");
+            foreach (Dictionary<string, string> row in rows)
+            {
+                xml.Append("<z:row");
+                foreach (KeyValuePair<string, string> field in row) xml.Append(" ows_" + field.Key + "=\"" + Esc(field.Value) + "\"");
+                xml.Append(" />");
+            }
+            return xml.Append("</rs:data></listitems>").ToString();
+        }
+
+        private static string Envelope(string content)
+        {
+            return "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"><soap:Body>" + content + "</soap:Body></soap:Envelope>";
+        }
+
+        private static string Fault(string message)
+        {
+            return Envelope("<soap:Fault><faultcode>soap:Server</faultcode><faultstring>Exception of type 'Microsoft.SharePoint.SoapServer.SoapServerException' was thrown.</faultstring><detail><errorstring xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\">" + Esc(message) + "</errorstring><errorcode xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\">0x82000006</errorcode></detail></soap:Fault>");
+        }
+
+        private static string Between(string text, string start, string end)
+        {
+            int i = text.IndexOf(start, StringComparison.Ordinal);
+            if (i < 0) return "";
+            i += start.Length;
+            int j = text.IndexOf(end, i, StringComparison.Ordinal);
+            return j < 0 ? "" : text.Substring(i, j - i);
+        }
+
+        private static string Esc(string text) { return SecurityElement.Escape(text ?? ""); }
+
+        public void Dispose()
+        {
+            try { listener.Stop(); listener.Close(); } catch (Exception) { }
+        }
+    }
+}
