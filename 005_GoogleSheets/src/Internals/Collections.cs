@@ -44,7 +44,8 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The part's growable list: m counts, K gets by index, y removes at an index, s inserts at an
+	/// The part's growable list: m counts, K gets by index (the type's default past the end, as the
+	/// error parser reads codes and messages side by side), y removes at an index, s inserts at an
 	/// index.
 	/// </summary>
 	public class StringList2<T> : List<T> {
@@ -52,7 +53,7 @@ namespace GoogleSheets {
 		public StringList2(int capacity) : base(capacity) { }
 
 		public int m() { return Count; }
-		public T K(int index) { return this[index]; }
+		public T K(int index) { return index < Count ? this[index] : default(T); }
 		public T y(int index) {
 			T item = this[index];
 			RemoveAt(index);

@@ -146,6 +146,36 @@ namespace GoogleSheets {
 			return value != null && value.Trim().Length > 0 && double.TryParse(value.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out number);
 		}
 
+		/// <summary>A value read from a response, without surrounding white space.</summary>
+		public static string fT(string value) { return value == null ? null : value.Trim(); }
+
+		/// <summary>Whether the text ends with the suffix (ignoring case when asked).</summary>
+		public static bool aM(string value, string suffix, bool ignoreCase) {
+			return value != null && suffix != null && value.EndsWith(suffix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+		}
+
+		/// <summary>
+		/// Puts a service's error-response paths into a request's settings: the message and code
+		/// paths (errormessagepath, errorcodepath) and, for each value that asks for a retry, the
+		/// path it is read at (errorretrypath, the status paths in turn) with the value
+		/// (errorretryvalue), how they match (retrymatch) and, when given, the retry count and
+		/// wait (errormaxreqretries, errorretrywaittime). The paths stay as written, in the
+		/// response format named last.
+		/// </summary>
+		public static void R(JsonWriter settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
+			foreach (string path in messagePaths ?? new string[0]) settings.YT("errormessagepath#", path);
+			foreach (string path in codePaths ?? new string[0]) settings.YT("errorcodepath#", path);
+			if (retryValues != null && statusPaths != null && statusPaths.Length > 0) {
+				for (int i = 0; i < retryValues.Length; i++) {
+					settings.YT("errorretrypath#", statusPaths[i < statusPaths.Length ? i : statusPaths.Length - 1]);
+					settings.YT("errorretryvalue#", retryValues[i]);
+					if (!fY(maxRetries)) settings.YT("errormaxreqretries#", maxRetries);
+					if (!fY(waitTime)) settings.YT("errorretrywaittime#", waitTime);
+				}
+				if (!fY(match)) settings.YT("retrymatch", match);
+			}
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
