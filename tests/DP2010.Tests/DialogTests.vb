@@ -1,0 +1,133 @@
+Imports System.Windows.Forms
+Imports System.Data
+Imports Xunit
+Imports Microsoft.Office.Core
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The dialogs as their callers use them: filled, shown, OK clicked, values read back. Message
+''' boxes are off, so a refused OK leaves the dialog open, and it is then closed with Cancel.
+''' </summary>
+<Collection("Started add-in")>
+Public Class DialogTests
+    Private ReadOnly _AddIn As StartedAddIn
+
+    Public Sub New(AddIn As StartedAddIn)
+        _AddIn = AddIn
+        _ProductCapabilities_ShowMessageBox = False
+    End Sub
+
+    ''' <summary>
+    ''' Shows the dialog, clicks OK once it is up and returns what ShowDialog gives: OK when the
+    ''' dialog accepted, Cancel when it stayed open.
+    ''' </summary>
+    Friend Shared Function ClickOK(ByVal Dialog As Form, ByVal OK As Button) As DialogResult
+        AddHandler Dialog.Shown, Sub()
+                                     OK.PerformClick()
+                                     If Dialog.Visible AndAlso Dialog.DialogResult = DialogResult.None Then Dialog.DialogResult = DialogResult.Cancel
+                                 End Sub
+        Return Dialog.ShowDialog()
+    End Function
+
+    <Fact>
+    Public Sub ConnectionOptionsRefusesAnEmptyOrBrokenFilterAndHandsBackTheSort()
+        Dim Sample As New DataTable
+        Sample.Columns.Add("Name")
+        Sample.Columns.Add("Amount", GetType(Double))
+
+        Dim d As New ConnectionOptions With {.DataTable = Sample, .SortData = True, .Filter = True, .FilterText = ""}
+        d.ComboBoxSortColumn1.SelectedItem = "Amount"
+        d.ComboBoxSortAD1.SelectedIndex = 1
+        Assert.Equal(DialogResult.Cancel, ClickOK(d, d.OK_Button))
+
+        d = New ConnectionOptions With {.DataTable = Sample, .Filter = True, .FilterText = "Price > 3"}
+        Assert.Equal(DialogResult.Cancel, ClickOK(d, d.OK_Button))
+
+        d = New ConnectionOptions With {.DataTable = Sample, .SortData = True, .Filter = True, .FilterText = "Amount > 3", .DoNotRefreshBetweenBegin = 1200}
+        d.ComboBoxSortColumn1.SelectedItem = "Amount"
+        d.ComboBoxSortAD1.SelectedIndex = 1
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal("Amount", d.SortColumn1)
+        Assert.Equal("D", d.SortAD1)
+        Assert.Equal("", d.SortColumn2)
+        Assert.Equal(1200.0, d.DoNotRefreshBetweenBegin)
+    End Sub
+
+    <Fact>
+    Public Sub CopyPastesTheDataPointInformationOfOneShapeOverAnothers()
+        Dim Pres As PowerPoint.Presentation = _AddIn.App.Presentations.Add()
+        Pres.Slides.Add(1)
+        Dim Source As PowerPoint.Shape = Pres.Slides(1).Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 10, 10, 200, 40)
+        Dim Target As PowerPoint.Shape = Pres.Slides(1).Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 10, 60, 200, 40)
+        Source.Tags.Add("PRESENTATIONPOINT DATAPOINT SHAPE TEXTBOX", "1")
+        Source.Tags.Add("OTHER", "kept on the source")
+        Target.Tags.Add("PRESENTATIONPOINT DATAPOINT SHAPE TABLE", "2")
+        Target.Tags.Add("MINE", "kept on the target")
+
+        Dim f As New Copy
+        Assert.Equal(DialogResult.Cancel, ClickOK(f, f.OK_Button))
+        f = New Copy
+        f.CopyFrom(Source)
+        Assert.Equal(DialogResult.OK, ClickOK(f, f.OK_Button))
+        f.PasteTo(Target)
+
+        Assert.Equal("1", Target.Tags("PRESENTATIONPOINT DATAPOINT SHAPE TEXTBOX"))
+        Assert.Equal("", Target.Tags("PRESENTATIONPOINT DATAPOINT SHAPE TABLE"))
+        Assert.Equal("kept on the target", Target.Tags("MINE"))
+        Assert.Equal("", Target.Tags("OTHER"))
+        Pres.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheTableFormattingControlWritesTheChosenCategoryAndItsSettings()
+        Dim c As New Formatting
+        c.ListBoxType.SelectedIndex = Design.Formatting.enumCellFormatType.Number
+        c.NumericUpDownDecimalPlaces.Value = 1
+        c.CheckBoxUse1000Separator.Checked = False
+        Dim Value As Object = 1234.56
+        Assert.Equal(Design.Formatting.enumCellFormatType.Number, c.CellFormatting.Type)
+        Assert.Equal(FormatNumber(1234.56, 1, TriState.True, TriState.False, TriState.False), c.CellFormatting.FormatValue(Value))
+        Dim Sample As Object = 12345.98
+        Assert.Equal(c.CellFormatting.FormatValue(Sample), c.LabelSample.Text)
+
+        Dim Saved As New Design.Formatting.CellFormatting With {.Type = Design.Formatting.enumCellFormatType.Custom}
+        Saved.CellFormattingCustom.Format = "0.000"
+        c.CellFormatting = Saved
+        Assert.Equal("0.000", c.TextBoxCustomFormat.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TheTableRulesControlEditsRulesInTheOrderTheyAreTested()
+        Dim c As New Rules
+        c.Columns = New List(Of DataColumn) From {New DataColumn("Name"), New DataColumn("Amount", GetType(Double))}
+        c.Rules = Nothing
+        c.ButtonAdd.PerformClick()
+        c.ButtonAdd.PerformClick()
+        Assert.Equal(2, c.Rules.Count)
+        c.ListBoxRules.SelectedIndex = 1
+        c.TextBoxName.Text = "High"
+        c.ComboBoxColumn.SelectedItem = "Amount"
+        c.ComboBoxComparison.SelectedIndex = 2
+        c.TextBoxValue.Text = "100"
+        c.ButtonUp.PerformClick()
+
+        Dim First As Design.Rule = c.Rules(0)
+        Assert.Equal("High", First.Name)
+        Assert.Equal("Amount", First.RuleCondition.Column)
+        Assert.Equal(CInt(Design.Rule.enumRuleComparison.GreaterThan), First.RuleCondition.Comparison)
+        Assert.Equal("100", First.RuleCondition.Value)
+        Assert.True(First.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub TheFeedBrowserFindsTheFeedsAPageAnnounces()
+        Dim Page As String = "<html><head><link rel=""stylesheet"" href=""a.css"">" &
+            "<link rel=""alternate"" type=""application/rss+xml"" title=""News"" href=""/news/rss.xml"">" &
+            "<link type='application/atom+xml' rel='alternate' href='https://feeds.example.org/atom?x=1&amp;y=2'></head></html>"
+        Assert.Equal(New List(Of String) From {"http://127.0.0.1/news/rss.xml", "https://feeds.example.org/atom?x=1&y=2"},
+                     RSSFeedBrowser.FeedLinks("http://127.0.0.1/site/index.html", Page))
+        Assert.Equal(New List(Of String) From {"http://127.0.0.1/feed"},
+                     RSSFeedBrowser.FeedLinks("http://127.0.0.1/feed", "<?xml version=""1.0""?><rss version=""2.0""></rss>"))
+    End Sub
+
+End Class
