@@ -192,12 +192,20 @@ Partial Friend Module EventHandler
         NotAvailable("Video")
     End Sub
 
+    ''' <summary>
+    ''' Copy keeps the DataPoint information of the selected shape in the session's Copy dialog;
+    ''' Paste shows what it holds and, on OK, writes it onto the selected shape.
+    ''' </summary>
     Public Sub ButtonShapesCopy()
-        NotAvailable("Copy")
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        FrmCopyDataPointInformation.CopyFrom(Shp)
     End Sub
 
     Public Sub ButtonShapesPaste()
-        NotAvailable("Paste")
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        If FrmCopyDataPointInformation.ShowDialog() = DialogResult.OK Then FrmCopyDataPointInformation.PasteTo(Shp)
     End Sub
 
     ''' <summary>
