@@ -8,13 +8,13 @@ namespace GoogleSheets.Tests {
 	/// the keyed writer takes the first row as the header that names the columns.
 	/// </summary>
 	public class ValuesRowsTests {
-		private static JsonWriter ValuesRow(params string[] cells) {
+		internal static JsonWriter ValuesRow(params string[] cells) {
 			JsonWriter row = new JsonWriter();
 			foreach (string cell in cells) row.YT("values#", cell);
 			return row;
 		}
 
-		private static JsonWriter[] Read(JsonWriter settings, params JsonWriter[] rows) {
+		internal static JsonWriter[] Read(JsonWriter settings, params JsonWriter[] rows) {
 			RequestContext context = new RequestContext(settings);
 			ColumnWriter columns = new ColumnWriter();
 			KeyedRowWriter keyed = new KeyedRowWriter(new KeyIndexMap<string, string>());

@@ -176,6 +176,14 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>A simple name (UseSimpleNames): every character but letters, digits and '_' becomes '_'.</summary>
+		public static string fH(string name) {
+			if (name == null) return null;
+			StringBuilder text = new StringBuilder(name.Length);
+			foreach (char c in name) text.Append(char.IsLetterOrDigit(c) || c == '_' ? c : '_');
+			return text.ToString();
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
