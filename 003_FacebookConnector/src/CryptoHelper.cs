@@ -8,7 +8,7 @@ namespace FacebookConnector
 
 {
 
-	class CryptoHelper
+	partial class CryptoHelper
 
 	{
 

@@ -16,10 +16,10 @@ namespace FacebookConnector
             requestContext = context;
             bool noId = Strings.vN(context.wn("ID"));
             if (!noId) {
-                G("/json");
+                SetJsonRoot("/json");
                 ExecuteRead(context, "GET");
             } else {
-                G("/json/data");
+                SetJsonRoot("/json/data");
                 ExecuteRead(context, "");
             }
         }

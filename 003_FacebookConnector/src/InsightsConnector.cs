@@ -8,7 +8,7 @@ namespace FacebookConnector {
     /// is, and appends the token and a signed proof.
     /// </summary>
     class InsightsConnector : InsightsOperationBase, IRequestHandler {
-      public string BuildDescription() {
+      public string GetDescription() {
           TextBuilder builder = new TextBuilder();
           builder.Be("<mirorel:info                    desc='Performs a generic search on a given type.'>");
             builder.Be(OperationBase.CommonInputs);

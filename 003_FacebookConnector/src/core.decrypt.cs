@@ -7,7 +7,7 @@ using System.Data;
 
 namespace FacebookConnector
 {
-     class CryptoHelper
+     partial class CryptoHelper
     {
         public static byte[] Decrypt(string key, string encryptedValue)
         {

@@ -126,6 +126,17 @@ namespace FacebookConnector
 			return Count;
 		}
 
+		public bool Contains(string key)
+		{
+			return key != null && ContainsKey(key);
+		}
+
+		/// <summary>Walks the keys.</summary>
+		public KeyCursor y()
+		{
+			return new KeyCursor(new ArrayList(Keys));
+		}
+
 		/// <summary>The value of a key, or null.</summary>
 		public object M(string key)
 		{
@@ -144,12 +155,46 @@ namespace FacebookConnector
 		public ObjectList2(int capacity) : base(capacity)
 		{
 		}
+
+		/// <summary>The count.</summary>
+		public int d()
+		{
+			return Count;
+		}
+
+		/// <summary>The item at an index.</summary>
+		public object O(int index)
+		{
+			return this[index];
+		}
 	}
 
 	/// <summary>A text builder: Be appends.</summary>
 	internal sealed class TextBuilder
 	{
-		private readonly System.Text.StringBuilder text = new System.Text.StringBuilder();
+		private readonly System.Text.StringBuilder text;
+
+		public TextBuilder()
+		{
+			text = new System.Text.StringBuilder();
+		}
+
+		public TextBuilder(int capacity)
+		{
+			text = new System.Text.StringBuilder(capacity);
+		}
+
+		public TextBuilder Be(object value)
+		{
+			text.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			return this;
+		}
+
+		public TextBuilder Be(char value)
+		{
+			text.Append(value);
+			return this;
+		}
 
 		public TextBuilder Be(string value)
 		{
@@ -165,6 +210,45 @@ namespace FacebookConnector
 		public override string ToString()
 		{
 			return text.ToString();
+		}
+	}
+
+	/// <summary>A command's parsed statements by text.</summary>
+	internal class SqlParserCache<TKey, TValue>
+	{
+		private readonly Dictionary<TKey, TValue> items = new Dictionary<TKey, TValue>();
+
+		public bool ContainsKey(TKey key)
+		{
+			lock (items) return items.ContainsKey(key);
+		}
+
+		public TValue Get(TKey key)
+		{
+			TValue value;
+			lock (items) return items.TryGetValue(key, out value) ? value : default(TValue);
+		}
+
+		public void Set(TKey key, TValue value)
+		{
+			lock (items) items[key] = value;
+		}
+
+		/// <summary>The value of a key, or the default (H).</summary>
+		public TValue H(TKey key)
+		{
+			return Get(key);
+		}
+
+		/// <summary>Registers a value under a key (k).</summary>
+		public void k(TKey key, TValue value)
+		{
+			Set(key, value);
+		}
+
+		public ICollection<TKey> Keys()
+		{
+			lock (items) return new List<TKey>(items.Keys);
 		}
 	}
 }

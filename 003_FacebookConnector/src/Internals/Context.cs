@@ -15,6 +15,7 @@ namespace FacebookConnector
 		string wn(string name);
 		string hJ(string name, int index);
 		int iZ(string name);
+		string[] iZ();
 		void hQ(string name, string value);
 		void mQ(string name, string value, int index);
 		void wK(string name);
@@ -97,9 +98,99 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The names in the order they were first set.</summary>
-		public string[] Names()
+		public string[] iZ()
 		{
 			return order.ToArray();
+		}
+
+		/// <summary>Every value of a name.</summary>
+		internal List<string> ValuesOf(string name)
+		{
+			List<string> list;
+			return name != null && values.TryGetValue(name, out list) ? list : new List<string>();
+		}
+	}
+
+	/// <summary>A row an operation fills (the context's item); F gives its values as a result row.</summary>
+	internal class IResultRowSource : ResultRow
+	{
+		private readonly IResultRow row;
+
+		public IResultRowSource()
+		{
+			row = new IResultRow(this);
+		}
+
+		public IResultRowSource(IResultRow row, bool copy)
+		{
+			this.row = row;
+		}
+
+		public IResultRow F()
+		{
+			return row;
+		}
+	}
+
+	/// <summary>
+	/// The values of a row by name (names without case, a name may hold several values): k reads
+	/// the first, P the n-th (from 1), b counts them, hm sets one, S gives the row's bag and H adds
+	/// another row's values.
+	/// </summary>
+	internal class IResultRow
+	{
+		private readonly ResultRow values;
+
+		public IResultRow(ResultRow values)
+		{
+			this.values = values;
+		}
+
+		public string k(string name)
+		{
+			return values.wf(name);
+		}
+
+		public string P(string name, int position)
+		{
+			return values.hJ(name, position - 1);
+		}
+
+		public int b(string name)
+		{
+			return values.iZ(name);
+		}
+
+		public void hm(string name, string value)
+		{
+			values.hQ(name, value);
+		}
+
+		/// <summary>Removes a name.</summary>
+		public void wJ(string name)
+		{
+			values.wK(name);
+		}
+
+		public ResultRow S()
+		{
+			return values;
+		}
+
+		/// <summary>Adds the values of another row, keeping those already set.</summary>
+		public void H(ResultRow other)
+		{
+			foreach (string name in other.iZ())
+			{
+				if (values.iZ(name) == 0)
+				{
+					List<string> list = other.ValuesOf(name);
+					for (int i = 0; i < list.Count; i++)
+					{
+						values.mQ(name, list[i], i);
+					}
+				}
+			}
 		}
 	}
 
@@ -129,6 +220,7 @@ namespace FacebookConnector
 	internal interface CommandRunner
 	{
 		void eD(IRequestHandler handler, IParameterBag inputs);
+		void Z(IRequestHandler handler, IParameterBag inputs, IResponseSink sink, IParameterBag item);
 		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
 	}
 
@@ -155,10 +247,16 @@ namespace FacebookConnector
 		private readonly IDictionary<string, object> objects;
 		private readonly List<IParameterBag> rows = new List<IParameterBag>();
 		private readonly RequestContext sink;
-		private ResultRow item = new ResultRow();
+		private ResultRow item = new IResultRowSource();
+		private readonly IResponseSink responseSink;
 
 		public RequestContext(IParameterBag inputs, IDictionary<string, object> objects) : this(inputs, objects, null)
 		{
+		}
+
+		private RequestContext(IParameterBag inputs, IDictionary<string, object> objects, RequestContext sink, IResponseSink responseSink) : this(inputs, objects, sink)
+		{
+			this.responseSink = responseSink;
 		}
 
 		private RequestContext(IParameterBag inputs, IDictionary<string, object> objects, RequestContext sink)
@@ -190,7 +288,11 @@ namespace FacebookConnector
 		/// <summary>Pushes the item as a row and starts a new one.</summary>
 		public void iU()
 		{
-			if (sink != null)
+			if (responseSink != null)
+			{
+				responseSink.CollectResult(item);
+			}
+			else if (sink != null)
 			{
 				sink.Push(item);
 			}
@@ -198,7 +300,7 @@ namespace FacebookConnector
 			{
 				rows.Add(item);
 			}
-			item = new ResultRow();
+			item = new IResultRowSource();
 		}
 
 		private void Push(IParameterBag row)
@@ -232,6 +334,12 @@ namespace FacebookConnector
 		public void eD(IRequestHandler handler, IParameterBag inputs)
 		{
 			handler.Execute(new RequestContext(inputs, objects, this));
+		}
+
+		/// <summary>Runs an operation and hands each row it pushes to the sink.</summary>
+		public void Z(IRequestHandler handler, IParameterBag inputs, IResponseSink sink, IParameterBag item)
+		{
+			handler.Execute(new RequestContext(inputs, objects, null, sink));
 		}
 
 		public IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs)

@@ -19,10 +19,40 @@ namespace FacebookConnector
 			return type == null ? DbType.String : Data.ToDbType(type);
 		}
 
+		/// <summary>The columns of a table, from the session's data access.</summary>
+		public static EngineColumn[] d(ConnectionSession session, string catalog, string schema, string table)
+		{
+			return session.GetColumns(catalog, schema, table);
+		}
+
 		/// <summary>The DbType a parameter value of this type takes.</summary>
 		public static DbType y(Type type)
 		{
 			return GetDbType(type);
+		}
+	}
+
+	/// <summary>Names of the engine's type codes, as operations send them (FieldType#).</summary>
+	internal static class ColumnDefinitionFactory
+	{
+		public static string N(int dataType)
+		{
+			switch (dataType)
+			{
+				case EngineColumn.DATA_TYPE_BINARY: return "binary";
+				case EngineColumn.DATA_TYPE_TINYINT: return "tinyint";
+				case EngineColumn.DATA_TYPE_BOOLEAN: return "bool";
+				case EngineColumn.DATA_TYPE_DATE: return "date";
+				case EngineColumn.DATA_TYPE_TIMESTAMP: return "datetime";
+				case EngineColumn.DATA_TYPE_DECIMAL: return "decimal";
+				case EngineColumn.DATA_TYPE_DOUBLE: return "double";
+				case EngineColumn.DATA_TYPE_SMALLINT: return "smallint";
+				case EngineColumn.DATA_TYPE_INTEGER: return "int";
+				case EngineColumn.DATA_TYPE_BIGINT: return "long";
+				case EngineColumn.DATA_TYPE_FLOAT: return "float";
+				case EngineColumn.DATA_TYPE_TIME: return "time";
+				default: return "string";
+			}
 		}
 	}
 
@@ -95,27 +125,29 @@ namespace FacebookConnector
 			return value;
 		}
 
-		/// <summary>The type code, precision and scale of a type name (with defaults for the last two).</summary>
-		public static int[] r(string typeName, string precision, string scale)
+		/// <summary>The column size, precision and scale of a type code (the given precision and scale when set).</summary>
+		public static int[] r(int dataType, string precision, string scale)
 		{
-			int code = EngineColumn.DATA_TYPE_VARCHAR;
-			switch ((typeName ?? "").ToLowerInvariant())
+			int size;
+			switch (dataType)
 			{
-				case "bool": case "boolean": code = EngineColumn.DATA_TYPE_BOOLEAN; break;
-				case "int": case "integer": code = EngineColumn.DATA_TYPE_INTEGER; break;
-				case "long": case "bigint": code = EngineColumn.DATA_TYPE_BIGINT; break;
-				case "double": code = EngineColumn.DATA_TYPE_DOUBLE; break;
-				case "float": code = EngineColumn.DATA_TYPE_FLOAT; break;
-				case "decimal": code = EngineColumn.DATA_TYPE_DECIMAL; break;
-				case "date": code = EngineColumn.DATA_TYPE_DATE; break;
-				case "datetime": case "timestamp": code = EngineColumn.DATA_TYPE_TIMESTAMP; break;
-				case "time": code = EngineColumn.DATA_TYPE_TIME; break;
-				case "binary": case "blob": code = EngineColumn.DATA_TYPE_BINARY; break;
+				case EngineColumn.DATA_TYPE_BOOLEAN: size = 1; break;
+				case EngineColumn.DATA_TYPE_TINYINT: size = 3; break;
+				case EngineColumn.DATA_TYPE_SMALLINT: size = 5; break;
+				case EngineColumn.DATA_TYPE_INTEGER: size = 10; break;
+				case EngineColumn.DATA_TYPE_BIGINT: size = 19; break;
+				case EngineColumn.DATA_TYPE_FLOAT: size = 7; break;
+				case EngineColumn.DATA_TYPE_DOUBLE: size = 15; break;
+				case EngineColumn.DATA_TYPE_DECIMAL: size = 38; break;
+				case EngineColumn.DATA_TYPE_DATE: size = 10; break;
+				case EngineColumn.DATA_TYPE_TIME: size = 8; break;
+				case EngineColumn.DATA_TYPE_TIMESTAMP: size = 23; break;
+				default: size = 2000; break;
 			}
 			int p, s;
-			int.TryParse(precision, out p);
+			if (!int.TryParse(precision, out p) || p == 0) p = size;
 			int.TryParse(scale, out s);
-			return new int[] { code, p, s };
+			return new int[] { size, p, s };
 		}
 
 		/// <summary>The schema table of a result: one row per column, named after the source.</summary>

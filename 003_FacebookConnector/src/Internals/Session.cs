@@ -345,6 +345,12 @@ namespace FacebookConnector
 			return GetIntProperty(name, defaultValue);
 		}
 
+		/// <summary>A boolean setting (tp) or its default.</summary>
+		public bool tp(string name, bool defaultValue)
+		{
+			return Strings.xj(GetConnectionProperty(name), defaultValue);
+		}
+
 		/// <summary>A boolean engine option of the provider (tc).</summary>
 		public bool tc(DbOptions option, bool defaultValue)
 		{
@@ -504,39 +510,6 @@ namespace FacebookConnector
 		public IResultSet GetResultSet()
 		{
 			return DataRetrievalObject() as IResultSet;
-		}
-	}
-
-	/// <summary>A command's parsed statements by text.</summary>
-	internal class SqlParserCache<TKey, TValue>
-	{
-		private readonly Dictionary<TKey, TValue> items = new Dictionary<TKey, TValue>();
-
-		public bool ContainsKey(TKey key)
-		{
-			lock (items) return items.ContainsKey(key);
-		}
-
-		public TValue Get(TKey key)
-		{
-			TValue value;
-			lock (items) return items.TryGetValue(key, out value) ? value : default(TValue);
-		}
-
-		public void Set(TKey key, TValue value)
-		{
-			lock (items) items[key] = value;
-		}
-
-		/// <summary>Registers a value under a key (k).</summary>
-		public void k(TKey key, TValue value)
-		{
-			Set(key, value);
-		}
-
-		public ICollection<TKey> Keys()
-		{
-			lock (items) return new List<TKey>(items.Keys);
 		}
 	}
 

@@ -161,3 +161,156 @@ namespace FacebookConnector
 		}
 	}
 }
+
+namespace FacebookConnector
+{
+	internal static partial class Strings
+	{
+		/// <summary>The format numbers are read in.</summary>
+		public static readonly NumberFormatInfo aqc = CultureInfo.InvariantCulture.NumberFormat;
+
+		/// <summary>A number text, or the default when empty or not a number.</summary>
+		public static double c(string value, double defaultValue, NumberFormatInfo format)
+		{
+			double result;
+			return double.TryParse(value, NumberStyles.Float, format, out result) ? result : defaultValue;
+		}
+
+		/// <summary>Whether the text is a whole number (a Unix time).</summary>
+		public static bool vG(string value)
+		{
+			long result;
+			return long.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out result);
+		}
+
+		/// <summary>A whole number text (0 when empty or not a number).</summary>
+		public static int vm(string value)
+		{
+			return (int)c(value, 0, aqc);
+		}
+
+		/// <summary>Splits on a separator text; trim removes the blanks around each part.</summary>
+		public static string[] Dc(string value, bool trim, string separator)
+		{
+			string[] parts = Lp(value, separator);
+			for (int i = 0; trim && i < parts.Length; i++)
+			{
+				parts[i] = parts[i].Trim();
+			}
+			return parts;
+		}
+
+		/// <summary>The extension of a file name, with its dot.</summary>
+		public static string H(string fileName)
+		{
+			return System.IO.Path.GetExtension(fileName ?? "");
+		}
+
+		/// <summary>Lower case (a key).</summary>
+		public static string vq(string value)
+		{
+			return value == null ? null : value.ToLowerInvariant();
+		}
+
+		/// <summary>Splits a comma list; trim removes the blanks around each part.</summary>
+		public static string[] Lo(string value, bool trim)
+		{
+			return DN(value, trim, ',');
+		}
+
+		/// <summary>The text of ASCII bytes.</summary>
+		public static string wy(byte[] bytes)
+		{
+			return bytes == null ? null : Encoding.ASCII.GetString(bytes);
+		}
+
+		/// <summary>Parses a date text.</summary>
+		public static ProviderDateTime xe(string value, string format)
+		{
+			return string.IsNullOrEmpty(format) ? ProviderDateTime.N(value, true, false) : ProviderDateTime.q(value, format);
+		}
+	}
+}
+
+namespace FacebookConnector
+{
+	internal static partial class Strings
+	{
+		/// <summary>
+		/// Sets how a request's answer shows an error: the paths of its message, code and retry code,
+		/// the codes that mean throttling, how codes compare, and the answer's format.
+		/// </summary>
+		public static void I(IParameterBag parameters, string[] messagePaths, string[] codePaths, string[] retryPaths, string[] throttleCodes, string comparison, string a, string b, string format)
+		{
+			Put(parameters, "ErrorPath#", messagePaths);
+			Put(parameters, "ErrorCodePath#", codePaths);
+			Put(parameters, "ErrorRetryPath#", retryPaths);
+			Put(parameters, "ThrottleCode#", throttleCodes);
+			parameters.hQ("ErrorCodeComparison", comparison);
+			parameters.hQ("ResponseFormat", format);
+		}
+
+		private static void Put(IParameterBag parameters, string name, string[] values)
+		{
+			for (int i = 0; values != null && i < values.Length; i++)
+			{
+				parameters.mQ(name, values[i], i);
+			}
+		}
+
+		/// <summary>Copies the values of one bag into another; overwrite replaces values already set.</summary>
+		public static void DZ(IParameterBag from, IParameterBag to, bool overwrite)
+		{
+			foreach (string name in from.iZ())
+			{
+				if (overwrite || to.iZ(name) == 0)
+				{
+					for (int i = 0; i < from.iZ(name); i++)
+					{
+						to.mQ(name, from.hJ(name, i), i);
+					}
+				}
+			}
+		}
+
+		/// <summary>A JSON string literal of a text.</summary>
+		public static string wA(string value)
+		{
+			return new System.Web.Script.Serialization.JavaScriptSerializer().Serialize(value ?? "");
+		}
+
+		/// <summary>A column name of a snake_case key ("video_view" gives "VideoView").</summary>
+		public static string wC(string value)
+		{
+			if (string.IsNullOrEmpty(value))
+			{
+				return "";
+			}
+			StringBuilder name = new StringBuilder();
+			foreach (string part in value.Split(new char[] { '_', '.', ' ', '-' }, StringSplitOptions.RemoveEmptyEntries))
+			{
+				name.Append(char.ToUpperInvariant(part[0])).Append(part.Substring(1));
+			}
+			return name.ToString();
+		}
+	}
+}
+
+namespace FacebookConnector
+{
+	internal static partial class Strings
+	{
+		/// <summary>Bytes as hexadecimal digits.</summary>
+		public static string Lq(byte[] bytes, int offset, int length)
+		{
+			return BitConverter.ToString(bytes, offset, length).Replace("-", "");
+		}
+
+		/// <summary>Padded on the left with zeros to the width, in upper case when asked.</summary>
+		public static string DK(string value, int width, bool upper)
+		{
+			string padded = (value ?? "").PadLeft(width, '0');
+			return upper ? padded.ToUpperInvariant() : padded;
+		}
+	}
+}

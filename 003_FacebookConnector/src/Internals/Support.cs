@@ -36,19 +36,113 @@ namespace System.Data.CData.Facebook
 namespace FacebookConnector
 {
 	/// <summary>
-	/// A string-keyed map: k puts, H reads (null when absent).
+	/// The provider's map: k puts, H reads (null when absent), E removes, Contains and ContainsKey
+	/// test a key, M walks the keys.
 	/// </summary>
-	internal class CountingMap<TKey, TValue> : Dictionary<TKey, TValue>
+	internal class CountingMap<TKey, TValue> : IEnumerable<KeyValuePair<TKey, TValue>>
 	{
+		private readonly Dictionary<TKey, TValue> items = new Dictionary<TKey, TValue>();
+
+		public int Count
+		{
+			get { return items.Count; }
+		}
+
+		public TValue this[TKey key]
+		{
+			get { return H(key); }
+			set { items[key] = value; }
+		}
+
 		public void k(TKey key, TValue value)
 		{
-			this[key] = value;
+			items[key] = value;
 		}
 
 		public TValue H(TKey key)
 		{
 			TValue value;
-			return key != null && TryGetValue(key, out value) ? value : default(TValue);
+			return key != null && items.TryGetValue(key, out value) ? value : default(TValue);
+		}
+
+		public bool ContainsKey(object key)
+		{
+			return key is TKey && items.ContainsKey((TKey)key);
+		}
+
+		public bool Contains(object key)
+		{
+			return ContainsKey(key);
+		}
+
+		public void E(TKey key)
+		{
+			items.Remove(key);
+		}
+
+		public void Clear()
+		{
+			items.Clear();
+		}
+
+		public KeyCursor M()
+		{
+			ArrayList keys = new ArrayList();
+			foreach (TKey key in items.Keys)
+			{
+				keys.Add(key);
+			}
+			return new KeyCursor(keys);
+		}
+
+		public IEnumerator<KeyValuePair<TKey, TValue>> GetEnumerator()
+		{
+			return items.GetEnumerator();
+		}
+
+		IEnumerator IEnumerable.GetEnumerator()
+		{
+			return items.GetEnumerator();
+		}
+	}
+
+	/// <summary>Walks the keys of a map (CountingMap.M).</summary>
+	internal sealed class KeyCursor : IEnumerator
+	{
+		private readonly ArrayList keys;
+		private int index = -1;
+
+		public KeyCursor(ArrayList keys)
+		{
+			this.keys = keys;
+		}
+
+		public object Current
+		{
+			get { return keys[index]; }
+		}
+
+		public bool MoveNext()
+		{
+			index++;
+			return index < keys.Count;
+		}
+
+		public void Reset()
+		{
+			index = -1;
+		}
+
+		/// <summary>Moves to the next key.</summary>
+		public bool wD()
+		{
+			return MoveNext();
+		}
+
+		/// <summary>The current key.</summary>
+		public object wf()
+		{
+			return Current;
 		}
 	}
 
@@ -132,6 +226,33 @@ namespace FacebookConnector
 		}
 	}
 
+	/// <summary>An error of a filter or request, with its code (u).</summary>
+	internal class FilterException : ConnectorException
+	{
+		public FilterException(string code, string message) : base(code, message)
+		{
+		}
+
+		public FilterException(string code, string message, Exception inner) : base(code, message, inner)
+		{
+		}
+
+		/// <summary>The code.</summary>
+		public string u()
+		{
+			return GetCode();
+		}
+	}
+
+	/// <summary>The text of an error for messages.</summary>
+	internal static class ErrorTextHelper
+	{
+		public static string A(Exception e)
+		{
+			return e == null ? "" : e.Message;
+		}
+	}
+
 	/// <summary>Formats messages (the transaction's errors).</summary>
 	internal static class ErrorFactory
 	{
@@ -155,6 +276,13 @@ namespace FacebookConnector
 		public static void SetLanguage(string language)
 		{
 			apu = language;
+		}
+
+		/// <summary>An error of the given code with the message translated by the table and formatted.</summary>
+		public static FilterException U(MessageLocalizer messages, string code, string format, object[] args)
+		{
+			string text = messages == null ? format : messages.LocalizeMessage(apu, format);
+			return new FilterException(code, MessageFormatter.Format(text, args));
 		}
 
 		/// <summary>Formats a message after the table's translation into the current language.</summary>

@@ -95,10 +95,10 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>One column of a result as the column metadata visitor reads it: its type name (H), name (v) and formula (auh).</summary>
+	/// <summary>One column of a result as the column metadata visitor reads it: its type code (H), name (v) and formula (auh).</summary>
 	internal sealed class ColumnDescriptor
 	{
-		public string H;
+		public int H;
 		public string v;
 		public IFormula auh;
 	}

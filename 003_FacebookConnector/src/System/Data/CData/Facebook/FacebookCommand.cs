@@ -455,13 +455,13 @@ namespace System.Data.CData.Facebook {
                         }
                     }
 
-					paramValue = new global::EvdeFen.Sql.Date(dt);
+					paramValue = new ProviderDateTime(dt);
 				}
 				else if(param.Value is TimeSpan) {
 					var ts = (TimeSpan)param.Value;
 					// A TimeSpan is passed as its tick count. For example, 1 hour is
 					// 36,000,000,000 ticks.
-					paramValue = new global::EvdeFen.Sql.Date(ts.Ticks);
+					paramValue = new ProviderDateTime(ts.Ticks);
 				}
 				else if(param.Value == DBNull.Value) {
 					paramValue = null;
