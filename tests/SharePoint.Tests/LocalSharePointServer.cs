@@ -1,18 +1,20 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Security;
 using System.Text;
 using System.Threading;
+using System.Xml.Linq;
 
 namespace SharePoint.Tests
 {
     /// <summary>
     /// A small SharePoint SOAP service on 127.0.0.1 for the tests: it holds lists (title, id, rows
     /// of fields) and answers Lists.asmx GetListCollection with them and GetListItems with the rows
-    /// of the named list. It records each request (path, SOAPAction, body).
+    /// of the named list that match its CAML query. It records each request (path, SOAPAction, body).
     /// </summary>
     internal sealed class LocalSharePointServer : IDisposable
     {
@@ -66,7 +68,7 @@ namespace SharePoint.Tests
             int status = 200;
             if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
-            else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), out status);
+            else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
             byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
             context.Response.StatusCode = status;
@@ -89,19 +91,50 @@ namespace SharePoint.Tests
             return xml.Append("</Lists>").ToString();
         }
 
-        private string ListItems(string listName, out int status)
+        private string ListItems(string listName, string query, out int status)
         {
             status = 200;
             List<Dictionary<string, string>> rows;
             if (!Lists.TryGetValue(listName, out rows)) { status = 500; return Fault("List does not exist."); }
             StringBuilder xml = new StringBuilder("<listitems xmlns:s=\"uuid:BDC6E3F0-6DA3-11d1-A2A3-00AA00C14882\" xmlns:dt=\"uuid:C2F41010-65B3-11d1-A29F-00AA00C14882\" xmlns:rs=\"urn:schemas-microsoft-com:rowset\" xmlns:z=\"#RowsetSchema\"><rs:data ItemCount=\"" + rows.Count + "\">");
+            XElement where = query.Length == 0 ? null : XElement.Parse(query).Element("Where");
             foreach (Dictionary<string, string> row in rows)
             {
+                if (where != null && !Matches(where.Elements().First(), row)) continue;
                 xml.Append("<z:row");
                 foreach (KeyValuePair<string, string> field in row) xml.Append(" ows_" + field.Key + "=\"" + Esc(field.Value) + "\"");
                 xml.Append(" />");
             }
             return xml.Append("</rs:data></listitems>").ToString();
+        }
+
+        /// <summary>Evaluates a CAML condition (And, Or, Eq, Neq, Gt, Geq, Lt, Leq, IsNull, IsNotNull, Contains, BeginsWith) on a row.</summary>
+        private static bool Matches(XElement condition, Dictionary<string, string> row)
+        {
+            string op = condition.Name.LocalName;
+            if (op == "And") return condition.Elements().All(c => Matches(c, row));
+            if (op == "Or") return condition.Elements().Any(c => Matches(c, row));
+            string field = (string)condition.Element("FieldRef").Attribute("Name");
+            string actual;
+            row.TryGetValue(field, out actual);
+            if (op == "IsNull") return string.IsNullOrEmpty(actual);
+            if (op == "IsNotNull") return !string.IsNullOrEmpty(actual);
+            if (actual == null) return false;
+            string expected = (string)condition.Element("Value");
+            double a, b;
+            int order = double.TryParse(actual, out a) && double.TryParse(expected, out b) ? a.CompareTo(b) : string.CompareOrdinal(actual, expected);
+            switch (op)
+            {
+                case "Eq": return order == 0;
+                case "Neq": return order != 0;
+                case "Gt": return order > 0;
+                case "Geq": return order >= 0;
+                case "Lt": return order < 0;
+                case "Leq": return order <= 0;
+                case "Contains": return actual.Contains(expected);
+                case "BeginsWith": return actual.StartsWith(expected, StringComparison.Ordinal);
+                default: throw new InvalidOperationException("CAML operator " + op);
+            }
         }
 
         private static string Envelope(string content)

@@ -11,6 +11,16 @@ namespace ODataProvider
 		/// <summary>The progress of the request (0) and of the response (1).</summary>
 		protected internal TransferProgress[] R = new TransferProgress[] { new TransferProgress(), new TransferProgress() };
 
+		/// <summary>The stream an upload reads from (eao) or a download writes to (eal), when given.</summary>
+		protected internal ByteStream eao;
+		protected internal ByteStream eal;
+
+		/// <summary>The local file an upload reads from.</summary>
+		protected internal string uploadFile = "";
+
+		/// <summary>Sets the local file an upload reads from.</summary>
+		public void s(string path) { this.uploadFile = path ?? ""; }
+
 		public FileTransferBase() { }
 
 		public FileTransferBase(object owner, object options) : base(owner, options) { }

@@ -329,7 +329,7 @@ namespace ODataProvider
 			}
 			base.kB();
 			bV(1);
-			SetResultFormat(this.GetItemCount());
+			ApplyNamespacePrefix(this.GetItemCount());
 			HasNode(base.GetCurrentNodeName());
 			this.EnsureFormCookies();
 			this.EnsureSpOnlineCookies();

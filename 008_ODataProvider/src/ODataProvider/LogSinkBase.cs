@@ -73,8 +73,8 @@ namespace ODataProvider
 		/// <summary>The URL the last response came from (after redirects).</summary>
 		public string hh() { return this.responseUrl; }
 
-		/// <summary>Sets the method: 1 GET, 2 POST, 3 PUT, 4 GET without body, 5 DELETE, 6 HEAD.</summary>
-		public void GK(int value) { this.method = value; }
+		/// <summary>Runs an action: 1 GET (a PUT of the upload file when one is set), 2 POST, 4 clears the last response.</summary>
+		public void GK(int action) { this.Gs(action); }
 
 		/// <summary>Sets the body to post.</summary>
 		public void GN(byte[] value) { this.postData = value ?? MimeContext.l; }
@@ -249,9 +249,22 @@ namespace ODataProvider
 		/// <summary>Posts the body to the URL.</summary>
 		public void V(string value) { this.Post(value); }
 
-		/// <summary>Runs an action: 2 sends the request by the method set, 4 clears the last response.</summary>
+		/// <summary>Runs an action: 1 GET (a PUT of the upload file when one is set), 2 POST, 4 clears the last response.</summary>
 		public void Gs(int action)
 		{
+			if (action == 1)
+			{
+				if (this.eao != null || this.uploadFile.Length > 0)
+				{
+					this.method = 3;
+					if (this.eao == null) this.postData = System.IO.File.ReadAllBytes(this.uploadFile);
+					else { MemoryStream upload = new MemoryStream(); byte[] chunk = new byte[8192]; int n; while ((n = this.eao.gC(chunk, 0, chunk.Length)) > 0) upload.Write(chunk, 0, n); this.postData = upload.ToArray(); }
+					this.Send("PUT");
+					return;
+				}
+				this.Send("GET");
+				return;
+			}
 			if (action == 4)
 			{
 				this.transferredData = MimeContext.l;
@@ -260,7 +273,16 @@ namespace ODataProvider
 				this.responseContentType = "";
 				return;
 			}
+			this.method = action;
 			this.Send(this.MethodName());
+		}
+
+		/// <summary>Clears the request's body, content type and extra headers before a new request.</summary>
+		public void kB()
+		{
+			this.postData = MimeContext.l;
+			this.contentType = "";
+			this.otherHeaders = "";
 		}
 
 		/// <summary>Gives the waiting operations their turn; the transfer is synchronous.</summary>

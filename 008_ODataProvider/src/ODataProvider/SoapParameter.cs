@@ -134,7 +134,7 @@ namespace ODataProvider
 		public void a(byte[] bytes) { if (bytes != null) this.data.AddRange(bytes); }
 
 		/// <summary>The bytes held.</summary>
-		public byte[] yp() { return this.data.ToArray(); }
+		public byte[] yB() { return this.data.ToArray(); }
 
 		/// <summary>The number of bytes held.</summary>
 		public int yz() { return this.data.Count; }
@@ -149,6 +149,6 @@ namespace ODataProvider
 		}
 
 		/// <summary>Empties the buffer.</summary>
-		public void yB() { this.data.Clear(); }
+		public void yp() { this.data.Clear(); }
 	}
 }

@@ -1,0 +1,33 @@
+namespace ODataProvider
+{
+	/// <summary>The text builder the query and script builders write into.</summary>
+	internal sealed class CamlStringBuilder
+	{
+		private TextBuffer text = new TextBuffer();
+
+		/// <summary>Appends text.</summary>
+		public CamlStringBuilder vQ(string value)
+		{
+			this.text.Append(value);
+			return this;
+		}
+
+		/// <summary>Appends text.</summary>
+		public CamlStringBuilder Append(string value) { return this.vQ(value); }
+
+		/// <summary>Appends text.</summary>
+		public CamlStringBuilder append(string value) { return this.vQ(value); }
+
+		/// <summary>Inserts text at the index.</summary>
+		public CamlStringBuilder AS(int index, string value)
+		{
+			this.text.InsertText(index, value);
+			return this;
+		}
+
+		/// <summary>The length.</summary>
+		public int X() { return this.text.GetLength(); }
+
+		public override string ToString() { return this.text.GetText(); }
+	}
+}

@@ -1,0 +1,43 @@
+using System;
+using System.Globalization;
+
+namespace ODataProvider
+{
+	/// <summary>A date and time value the part reads from text and writes in a chosen format.</summary>
+	internal sealed class DateTimeParser
+	{
+		private DateTime value;
+
+		public DateTimeParser() { this.value = DateTime.Now; }
+
+		public DateTimeParser(DateTime value) { this.value = value; }
+
+		/// <summary>A value from ticks (a time span passed as a parameter).</summary>
+		public DateTimeParser(long ticks) { this.value = new DateTime(ticks); }
+
+		/// <summary>Reads a date and time; a value that carries no zone is taken as UTC when asked.</summary>
+		public static DateTimeParser N(string text, bool local, bool assumeUtc)
+		{
+			DateTimeStyles styles = assumeUtc ? DateTimeStyles.AssumeUniversal | DateTimeStyles.AdjustToUniversal : DateTimeStyles.AssumeLocal;
+			DateTime parsed;
+			if (!DateTime.TryParse(text, CultureInfo.InvariantCulture, styles, out parsed))
+			{
+				throw new FormatException("Cannot read the date and time: " + text);
+			}
+			return new DateTimeParser(parsed);
+		}
+
+		/// <summary>The value.</summary>
+		public DateTime GetValue() { return this.value; }
+
+		/// <summary>The value in the format (custom .NET format).</summary>
+		public string Z(string format) { return this.value.ToString(format, CultureInfo.InvariantCulture); }
+	}
+
+	/// <summary>Reads booleans from text.</summary>
+	internal static class BooleanParser
+	{
+		/// <summary>Whether the text means true ("true", "1", "yes", "on"; case ignored).</summary>
+		public static bool e(string text) { return StringHelper.sh(text, false); }
+	}
+}
