@@ -1,15 +1,8 @@
 namespace FacebookConnector
 {
-	/// <summary>
-	/// The state a filter builder keeps while it turns a WHERE clause into request filters:
-	/// whether every condition was sent, whether enhanced SQL is on (so conditions the service
-	/// can't take are left to the engine), and the values each column was filtered on.
-	/// </summary>
-	internal class FilterBuilderBase
+	/// <summary>The base of the part's filter builders (FacebookFilterBuilder keeps its own state).</summary>
+	internal abstract class FilterBuilderBase
 	{
-		protected internal bool fullyPushed = true;
-		protected internal bool enhancedSqlSupported = true;
-		protected internal CountingMap<string, ItemList<string>> filterValues = new CountingMap<string, ItemList<string>>();
 	}
 
 	/// <summary>What a request hands its rows to: CollectOutput for each entity read, OnBatch for a batch of them.</summary>
