@@ -54,6 +54,11 @@ Partial Class ConnectionOptions
         Me.DateTimePickerDoNotRefreshBetweenBegin = New System.Windows.Forms.DateTimePicker()
         Me.LabelAnd = New System.Windows.Forms.Label()
         Me.DateTimePickerDoNotRefreshBetweenEnd = New System.Windows.Forms.DateTimePicker()
+        Me.GroupBoxQuery = New System.Windows.Forms.GroupBox()
+        Me.LabelTimeOut = New System.Windows.Forms.Label()
+        Me.NumericUpDownTimeOut = New System.Windows.Forms.NumericUpDown()
+        Me.CheckBoxIncludeBodies = New System.Windows.Forms.CheckBox()
+        Me.CheckBoxIncludeRecurrences = New System.Windows.Forms.CheckBox()
         Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
         Me.OK_Button = New System.Windows.Forms.Button()
         Me.Cancel_Button = New System.Windows.Forms.Button()
@@ -62,10 +67,12 @@ Partial Class ConnectionOptions
         Me.GroupBoxSort.SuspendLayout()
         Me.GroupBoxFilter.SuspendLayout()
         Me.GroupBoxText.SuspendLayout()
+        Me.GroupBoxQuery.SuspendLayout()
         Me.TableLayoutPanel1.SuspendLayout()
         CType(Me.NumericUpDownServerSideFirstRows, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.NumericUpDownRowSelectionStartPosition, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.NumericUpDownRowSelectionNumberOfRows, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.NumericUpDownTimeOut, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
         'GroupBoxRows
@@ -370,6 +377,53 @@ Partial Class ConnectionOptions
         Me.DateTimePickerDoNotRefreshBetweenEnd.Name = "DateTimePickerDoNotRefreshBetweenEnd"
         Me.DateTimePickerDoNotRefreshBetweenEnd.TabIndex = 5
         '
+        'GroupBoxQuery
+        '
+        Me.GroupBoxQuery.Controls.Add(Me.LabelTimeOut)
+        Me.GroupBoxQuery.Controls.Add(Me.NumericUpDownTimeOut)
+        Me.GroupBoxQuery.Controls.Add(Me.CheckBoxIncludeBodies)
+        Me.GroupBoxQuery.Controls.Add(Me.CheckBoxIncludeRecurrences)
+        Me.GroupBoxQuery.Location = New System.Drawing.Point(12, 472)
+        Me.GroupBoxQuery.Size = New System.Drawing.Size(460, 46)
+        Me.GroupBoxQuery.TabStop = False
+        Me.GroupBoxQuery.Text = "Query"
+        Me.GroupBoxQuery.Name = "GroupBoxQuery"
+        Me.GroupBoxQuery.TabIndex = 5
+        '
+        'LabelTimeOut
+        '
+        Me.LabelTimeOut.AutoSize = True
+        Me.LabelTimeOut.Location = New System.Drawing.Point(6, 20)
+        Me.LabelTimeOut.Text = "Time-out (seconds):"
+        Me.LabelTimeOut.Name = "LabelTimeOut"
+        Me.LabelTimeOut.TabIndex = 0
+        '
+        'NumericUpDownTimeOut
+        '
+        Me.NumericUpDownTimeOut.Location = New System.Drawing.Point(120, 18)
+        Me.NumericUpDownTimeOut.Maximum = New Decimal(New Integer() {100000, 0, 0, 0})
+        Me.NumericUpDownTimeOut.Size = New System.Drawing.Size(60, 20)
+        Me.NumericUpDownTimeOut.Name = "NumericUpDownTimeOut"
+        Me.NumericUpDownTimeOut.TabIndex = 1
+        '
+        'CheckBoxIncludeBodies
+        '
+        Me.CheckBoxIncludeBodies.AutoSize = True
+        Me.CheckBoxIncludeBodies.Location = New System.Drawing.Point(200, 19)
+        Me.CheckBoxIncludeBodies.Text = "Include bodies"
+        Me.CheckBoxIncludeBodies.UseVisualStyleBackColor = True
+        Me.CheckBoxIncludeBodies.Name = "CheckBoxIncludeBodies"
+        Me.CheckBoxIncludeBodies.TabIndex = 2
+        '
+        'CheckBoxIncludeRecurrences
+        '
+        Me.CheckBoxIncludeRecurrences.AutoSize = True
+        Me.CheckBoxIncludeRecurrences.Location = New System.Drawing.Point(310, 19)
+        Me.CheckBoxIncludeRecurrences.Text = "Include recurrences"
+        Me.CheckBoxIncludeRecurrences.UseVisualStyleBackColor = True
+        Me.CheckBoxIncludeRecurrences.Name = "CheckBoxIncludeRecurrences"
+        Me.CheckBoxIncludeRecurrences.TabIndex = 3
+        '
         'TableLayoutPanel1
         '
         Me.TableLayoutPanel1.Controls.Add(Me.OK_Button, 0, 0)
@@ -378,12 +432,12 @@ Partial Class ConnectionOptions
         Me.TableLayoutPanel1.ColumnCount = 2
         Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
-        Me.TableLayoutPanel1.Location = New System.Drawing.Point(326, 473)
+        Me.TableLayoutPanel1.Location = New System.Drawing.Point(326, 523)
         Me.TableLayoutPanel1.RowCount = 1
         Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
         Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 29)
         Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
-        Me.TableLayoutPanel1.TabIndex = 5
+        Me.TableLayoutPanel1.TabIndex = 6
         '
         'OK_Button
         '
@@ -410,12 +464,13 @@ Partial Class ConnectionOptions
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.CancelButton = Me.Cancel_Button
-        Me.ClientSize = New System.Drawing.Size(484, 512)
+        Me.ClientSize = New System.Drawing.Size(484, 562)
         Me.Controls.Add(Me.GroupBoxRows)
         Me.Controls.Add(Me.GroupBoxColumns)
         Me.Controls.Add(Me.GroupBoxSort)
         Me.Controls.Add(Me.GroupBoxFilter)
         Me.Controls.Add(Me.GroupBoxText)
+        Me.Controls.Add(Me.GroupBoxQuery)
         Me.Controls.Add(Me.TableLayoutPanel1)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
@@ -428,6 +483,7 @@ Partial Class ConnectionOptions
         CType(Me.NumericUpDownServerSideFirstRows, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.NumericUpDownRowSelectionStartPosition, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.NumericUpDownRowSelectionNumberOfRows, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.NumericUpDownTimeOut, System.ComponentModel.ISupportInitialize).EndInit()
         Me.GroupBoxRows.ResumeLayout(False)
         Me.GroupBoxRows.PerformLayout()
         Me.GroupBoxColumns.ResumeLayout(False)
@@ -438,6 +494,8 @@ Partial Class ConnectionOptions
         Me.GroupBoxFilter.PerformLayout()
         Me.GroupBoxText.ResumeLayout(False)
         Me.GroupBoxText.PerformLayout()
+        Me.GroupBoxQuery.ResumeLayout(False)
+        Me.GroupBoxQuery.PerformLayout()
         Me.TableLayoutPanel1.ResumeLayout(False)
         Me.TableLayoutPanel1.PerformLayout()
         Me.ResumeLayout(False)
@@ -476,6 +534,11 @@ Partial Class ConnectionOptions
     Friend WithEvents DateTimePickerDoNotRefreshBetweenBegin As System.Windows.Forms.DateTimePicker
     Friend WithEvents LabelAnd As System.Windows.Forms.Label
     Friend WithEvents DateTimePickerDoNotRefreshBetweenEnd As System.Windows.Forms.DateTimePicker
+    Friend WithEvents GroupBoxQuery As System.Windows.Forms.GroupBox
+    Friend WithEvents LabelTimeOut As System.Windows.Forms.Label
+    Friend WithEvents NumericUpDownTimeOut As System.Windows.Forms.NumericUpDown
+    Friend WithEvents CheckBoxIncludeBodies As System.Windows.Forms.CheckBox
+    Friend WithEvents CheckBoxIncludeRecurrences As System.Windows.Forms.CheckBox
     Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
     Friend WithEvents OK_Button As System.Windows.Forms.Button
     Friend WithEvents Cancel_Button As System.Windows.Forms.Button

@@ -148,22 +148,35 @@ Public Class ConnectionOptions
         End Set
     End Property
 
-    Public ReadOnly Property SortColumn1() As String
+    ''' <summary>
+    ''' The column each sort level uses, "" for none. A stored column missing from the list is
+    ''' added to it, so that it is kept.
+    ''' </summary>
+    Public Property SortColumn1() As String
         Get
             Return SortColumn(ComboBoxSortColumn1)
         End Get
+        Set(value As String)
+            SetSortColumn(ComboBoxSortColumn1, value)
+        End Set
     End Property
 
-    Public ReadOnly Property SortColumn2() As String
+    Public Property SortColumn2() As String
         Get
             Return SortColumn(ComboBoxSortColumn2)
         End Get
+        Set(value As String)
+            SetSortColumn(ComboBoxSortColumn2, value)
+        End Set
     End Property
 
-    Public ReadOnly Property SortColumn3() As String
+    Public Property SortColumn3() As String
         Get
             Return SortColumn(ComboBoxSortColumn3)
         End Get
+        Set(value As String)
+            SetSortColumn(ComboBoxSortColumn3, value)
+        End Set
     End Property
 
     Private Function SortColumn(ByVal c As ComboBox) As String
@@ -171,25 +184,43 @@ Public Class ConnectionOptions
         Return c.SelectedItem.ToString
     End Function
 
+    Private Sub SetSortColumn(ByVal c As ComboBox, ByVal value As String)
+        If If(value, "") = "" Then
+            c.SelectedIndex = -1
+            Exit Sub
+        End If
+        If Not c.Items.Contains(value) Then c.Items.Add(value)
+        c.SelectedItem = value
+    End Sub
+
     ''' <summary>
     ''' "D" for descending, "A" for ascending, as the providers' sort reads them.
     ''' </summary>
-    Public ReadOnly Property SortAD1() As String
+    Public Property SortAD1() As String
         Get
             Return If(ComboBoxSortAD1.SelectedIndex = 1, "D", "A")
         End Get
+        Set(value As String)
+            ComboBoxSortAD1.SelectedIndex = If(value = "D", 1, 0)
+        End Set
     End Property
 
-    Public ReadOnly Property SortAD2() As String
+    Public Property SortAD2() As String
         Get
             Return If(ComboBoxSortAD2.SelectedIndex = 1, "D", "A")
         End Get
+        Set(value As String)
+            ComboBoxSortAD2.SelectedIndex = If(value = "D", 1, 0)
+        End Set
     End Property
 
-    Public ReadOnly Property SortAD3() As String
+    Public Property SortAD3() As String
         Get
             Return If(ComboBoxSortAD3.SelectedIndex = 1, "D", "A")
         End Get
+        Set(value As String)
+            ComboBoxSortAD3.SelectedIndex = If(value = "D", 1, 0)
+        End Set
     End Property
 
     Public Property Filter() As Boolean
@@ -265,7 +296,109 @@ Public Class ConnectionOptions
         Return Picker.Value.Hour * 60 + Picker.Value.Minute
     End Function
 
+    ''' <summary>
+    ''' The query time-out in seconds (the database connections' QueryTimeOut).
+    ''' </summary>
+    Public Property TimeOut() As Integer
+        Get
+            Return NumericUpDownTimeOut.Value
+        End Get
+        Set(value As Integer)
+            NumericUpDownTimeOut.Value = Math.Max(0, value)
+        End Set
+    End Property
+
+    Public Property IncludeBodies() As Boolean
+        Get
+            Return CheckBoxIncludeBodies.Checked
+        End Get
+        Set(value As Boolean)
+            CheckBoxIncludeBodies.Checked = value
+        End Set
+    End Property
+
+    Public Property IncludeRecurrences() As Boolean
+        Get
+            Return CheckBoxIncludeRecurrences.Checked
+        End Get
+        Set(value As Boolean)
+            CheckBoxIncludeRecurrences.Checked = value
+        End Set
+    End Property
+
+    Private _ConnectionType As enumConnectionTypes = enumConnectionTypes.None
+    ''' <summary>
+    ''' The type of the connection the options are for; the mail options are offered only for
+    ''' Exchange.
+    ''' </summary>
+    Public Property ConnectionType() As enumConnectionTypes
+        Get
+            Return _ConnectionType
+        End Get
+        Set(value As enumConnectionTypes)
+            _ConnectionType = value
+            SetControls()
+        End Set
+    End Property
+
 #End Region
+
+    ''' <summary>
+    ''' Shows the options of Provider, any data provider with the usual option properties, and
+    ''' writes them back into it on OK. Columns fill the sort lists. Returns whether OK was chosen.
+    ''' </summary>
+    Public Shared Function EditProviderOptions(ByVal Provider As Object, ByVal Columns As List(Of String)) As Boolean
+        Dim d As New ConnectionOptions
+        d.Columns = Columns
+        d.ServerSideFirstRows = Provider.ServerSideFirstRows
+        d.AddRowNumbers = Provider.AddRowNumbers
+        d.DoNotRefreshBetween = Provider.DoNotRefreshBetween
+        d.DoNotRefreshBetweenBegin = Provider.DoNotRefreshBetweenBegin
+        d.DoNotRefreshBetweenEnd = Provider.DoNotRefreshBetweenEnd
+        d.RemoveHTML = Provider.RemoveHTML
+        d.RemoveLineFeeds = Provider.RemoveLineFeeds
+        d.SortData = Provider.SortData
+        d.SortColumn1 = Provider.SortColumn1
+        d.SortColumn2 = Provider.SortColumn2
+        d.SortColumn3 = Provider.SortColumn3
+        d.SortAD1 = Provider.SortAD1
+        d.SortAD2 = Provider.SortAD2
+        d.SortAD3 = Provider.SortAD3
+        d.SpecialRowSelection = Provider.SpecialRowSelection
+        d.RowSelectionStartPosition = Provider.RowSelectionStartPosition
+        d.RowSelectionNumberOfRows = Provider.RowSelectionNumberOfRows
+        d.SpecialColumnSelection = Provider.SpecialColumnSelection
+        d.ColumnSelection = Provider.ColumnSelection
+        d.ColumnsRightToLeft = Provider.ColumnsRightToLeft
+        d.RandomizeRows = Provider.Randomize
+        d.Filter = Provider.FilterData
+        d.FilterText = Provider.FilterString
+        If d.ShowDialog <> DialogResult.OK Then Return False
+        Provider.ServerSideFirstRows = d.ServerSideFirstRows
+        Provider.AddRowNumbers = d.AddRowNumbers
+        Provider.DoNotRefreshBetween = d.DoNotRefreshBetween
+        Provider.DoNotRefreshBetweenBegin = d.DoNotRefreshBetweenBegin
+        Provider.DoNotRefreshBetweenEnd = d.DoNotRefreshBetweenEnd
+        Provider.RemoveHTML = d.RemoveHTML
+        Provider.RemoveLineFeeds = d.RemoveLineFeeds
+        Provider.SortData = d.SortData
+        Provider.SortColumn1 = d.SortColumn1
+        Provider.SortColumn2 = d.SortColumn2
+        Provider.SortColumn3 = d.SortColumn3
+        Provider.SortAD1 = d.SortAD1
+        Provider.SortAD2 = d.SortAD2
+        Provider.SortAD3 = d.SortAD3
+        Provider.SpecialRowSelection = d.SpecialRowSelection
+        Provider.RowSelectionStartPosition = d.RowSelectionStartPosition
+        Provider.RowSelectionNumberOfRows = d.RowSelectionNumberOfRows
+        Provider.SpecialColumnSelection = d.SpecialColumnSelection
+        Provider.ColumnSelection = d.ColumnSelection
+        Provider.ColumnsRightToLeft = d.ColumnsRightToLeft
+        Provider.Randomize = d.RandomizeRows
+        Provider.FilterData = d.Filter
+        Provider.FilterString = d.FilterText
+        Return True
+    End Function
 
 #Region " EventHandlers "
 
@@ -279,6 +412,8 @@ Public Class ConnectionOptions
         TextBoxFilterText.Enabled = Filter
         DateTimePickerDoNotRefreshBetweenBegin.Enabled = DoNotRefreshBetween
         DateTimePickerDoNotRefreshBetweenEnd.Enabled = DoNotRefreshBetween
+        CheckBoxIncludeBodies.Visible = _ConnectionType = enumConnectionTypes.MicrosoftExchange
+        CheckBoxIncludeRecurrences.Visible = _ConnectionType = enumConnectionTypes.MicrosoftExchange
     End Sub
 
     Private Sub CheckBox_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxSpecialRowSelection.CheckedChanged, CheckBoxSpecialColumnSelection.CheckedChanged, CheckBoxSortData.CheckedChanged, CheckBoxFilter.CheckedChanged, CheckBoxDoNotRefreshBetween.CheckedChanged

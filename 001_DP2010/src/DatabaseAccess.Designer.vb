@@ -1,0 +1,241 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class DatabaseAccess
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(DatabaseAccess))
+        Me.LabelFile = New System.Windows.Forms.Label()
+        Me.TextBoxFile = New System.Windows.Forms.TextBox()
+        Me.ButtonBrowseFile = New System.Windows.Forms.Button()
+        Me.LabelWorkgroupFile = New System.Windows.Forms.Label()
+        Me.TextBoxWorkgroupFile = New System.Windows.Forms.TextBox()
+        Me.ButtonBrowseWorkgroupFile = New System.Windows.Forms.Button()
+        Me.LabelUsername = New System.Windows.Forms.Label()
+        Me.TextBoxUsername = New System.Windows.Forms.TextBox()
+        Me.LabelPassword = New System.Windows.Forms.Label()
+        Me.TextBoxPassword = New System.Windows.Forms.TextBox()
+        Me.LabelDatabasePassword = New System.Windows.Forms.Label()
+        Me.TextBoxDatabasePassword = New System.Windows.Forms.TextBox()
+        Me.ButtonTest = New System.Windows.Forms.Button()
+        Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
+        Me.OK_Button = New System.Windows.Forms.Button()
+        Me.Cancel_Button = New System.Windows.Forms.Button()
+        Me.OpenFileDialog1 = New System.Windows.Forms.OpenFileDialog()
+        Me.TableLayoutPanel1.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'LabelFile
+        '
+        Me.LabelFile.AutoSize = True
+        Me.LabelFile.Location = New System.Drawing.Point(12, 18)
+        Me.LabelFile.Text = "Database file:"
+        Me.LabelFile.Name = "LabelFile"
+        Me.LabelFile.TabIndex = 0
+        '
+        'TextBoxFile
+        '
+        Me.TextBoxFile.Location = New System.Drawing.Point(150, 15)
+        Me.TextBoxFile.Size = New System.Drawing.Size(219, 20)
+        Me.TextBoxFile.Name = "TextBoxFile"
+        Me.TextBoxFile.TabIndex = 1
+        '
+        'ButtonBrowseFile
+        '
+        Me.ButtonBrowseFile.Location = New System.Drawing.Point(375, 13)
+        Me.ButtonBrowseFile.Size = New System.Drawing.Size(75, 23)
+        Me.ButtonBrowseFile.Text = "Browse..."
+        Me.ButtonBrowseFile.UseVisualStyleBackColor = True
+        Me.ButtonBrowseFile.Name = "ButtonBrowseFile"
+        Me.ButtonBrowseFile.TabIndex = 2
+        '
+        'LabelWorkgroupFile
+        '
+        Me.LabelWorkgroupFile.AutoSize = True
+        Me.LabelWorkgroupFile.Location = New System.Drawing.Point(12, 45)
+        Me.LabelWorkgroupFile.Text = "Workgroup file:"
+        Me.LabelWorkgroupFile.Name = "LabelWorkgroupFile"
+        Me.LabelWorkgroupFile.TabIndex = 3
+        '
+        'TextBoxWorkgroupFile
+        '
+        Me.TextBoxWorkgroupFile.Location = New System.Drawing.Point(150, 42)
+        Me.TextBoxWorkgroupFile.Size = New System.Drawing.Size(219, 20)
+        Me.TextBoxWorkgroupFile.Name = "TextBoxWorkgroupFile"
+        Me.TextBoxWorkgroupFile.TabIndex = 4
+        '
+        'ButtonBrowseWorkgroupFile
+        '
+        Me.ButtonBrowseWorkgroupFile.Location = New System.Drawing.Point(375, 40)
+        Me.ButtonBrowseWorkgroupFile.Size = New System.Drawing.Size(75, 23)
+        Me.ButtonBrowseWorkgroupFile.Text = "Browse..."
+        Me.ButtonBrowseWorkgroupFile.UseVisualStyleBackColor = True
+        Me.ButtonBrowseWorkgroupFile.Name = "ButtonBrowseWorkgroupFile"
+        Me.ButtonBrowseWorkgroupFile.TabIndex = 5
+        '
+        'LabelUsername
+        '
+        Me.LabelUsername.AutoSize = True
+        Me.LabelUsername.Location = New System.Drawing.Point(12, 72)
+        Me.LabelUsername.Text = "User name:"
+        Me.LabelUsername.Name = "LabelUsername"
+        Me.LabelUsername.TabIndex = 6
+        '
+        'TextBoxUsername
+        '
+        Me.TextBoxUsername.Location = New System.Drawing.Point(150, 69)
+        Me.TextBoxUsername.Size = New System.Drawing.Size(300, 20)
+        Me.TextBoxUsername.Name = "TextBoxUsername"
+        Me.TextBoxUsername.TabIndex = 7
+        '
+        'LabelPassword
+        '
+        Me.LabelPassword.AutoSize = True
+        Me.LabelPassword.Location = New System.Drawing.Point(12, 99)
+        Me.LabelPassword.Text = "Password:"
+        Me.LabelPassword.Name = "LabelPassword"
+        Me.LabelPassword.TabIndex = 8
+        '
+        'TextBoxPassword
+        '
+        Me.TextBoxPassword.Location = New System.Drawing.Point(150, 96)
+        Me.TextBoxPassword.Size = New System.Drawing.Size(300, 20)
+        Me.TextBoxPassword.UseSystemPasswordChar = True
+        Me.TextBoxPassword.Name = "TextBoxPassword"
+        Me.TextBoxPassword.TabIndex = 9
+        '
+        'LabelDatabasePassword
+        '
+        Me.LabelDatabasePassword.AutoSize = True
+        Me.LabelDatabasePassword.Location = New System.Drawing.Point(12, 126)
+        Me.LabelDatabasePassword.Text = "Database password:"
+        Me.LabelDatabasePassword.Name = "LabelDatabasePassword"
+        Me.LabelDatabasePassword.TabIndex = 10
+        '
+        'TextBoxDatabasePassword
+        '
+        Me.TextBoxDatabasePassword.Location = New System.Drawing.Point(150, 123)
+        Me.TextBoxDatabasePassword.Size = New System.Drawing.Size(300, 20)
+        Me.TextBoxDatabasePassword.UseSystemPasswordChar = True
+        Me.TextBoxDatabasePassword.Name = "TextBoxDatabasePassword"
+        Me.TextBoxDatabasePassword.TabIndex = 11
+        '
+        'ButtonTest
+        '
+        Me.ButtonTest.Location = New System.Drawing.Point(12, 166)
+        Me.ButtonTest.Size = New System.Drawing.Size(90, 23)
+        Me.ButtonTest.Text = "Test"
+        Me.ButtonTest.UseVisualStyleBackColor = True
+        Me.ButtonTest.Name = "ButtonTest"
+        Me.ButtonTest.TabIndex = 12
+        '
+        'TableLayoutPanel1
+        '
+        Me.TableLayoutPanel1.Controls.Add(Me.OK_Button, 0, 0)
+        Me.TableLayoutPanel1.Controls.Add(Me.Cancel_Button, 1, 0)
+        Me.TableLayoutPanel1.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.TableLayoutPanel1.ColumnCount = 2
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Location = New System.Drawing.Point(302, 166)
+        Me.TableLayoutPanel1.RowCount = 1
+        Me.TableLayoutPanel1.RowStyles.Add(New System.Windows.Forms.RowStyle(System.Windows.Forms.SizeType.Percent, 50.0!))
+        Me.TableLayoutPanel1.Size = New System.Drawing.Size(146, 29)
+        Me.TableLayoutPanel1.Name = "TableLayoutPanel1"
+        Me.TableLayoutPanel1.TabIndex = 13
+        '
+        'OK_Button
+        '
+        Me.OK_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.OK_Button.Location = New System.Drawing.Point(3, 3)
+        Me.OK_Button.Size = New System.Drawing.Size(67, 23)
+        Me.OK_Button.Text = "OK"
+        Me.OK_Button.Name = "OK_Button"
+        Me.OK_Button.TabIndex = 0
+        '
+        'Cancel_Button
+        '
+        Me.Cancel_Button.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.Cancel_Button.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.Cancel_Button.Location = New System.Drawing.Point(76, 3)
+        Me.Cancel_Button.Size = New System.Drawing.Size(67, 23)
+        Me.Cancel_Button.Text = "Cancel"
+        Me.Cancel_Button.Name = "Cancel_Button"
+        Me.Cancel_Button.TabIndex = 1
+        '
+        'OpenFileDialog1
+        '
+        '
+        'DatabaseAccess
+        '
+        Me.AcceptButton = Me.OK_Button
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.CancelButton = Me.Cancel_Button
+        Me.ClientSize = New System.Drawing.Size(460, 205)
+        Me.Controls.Add(Me.LabelFile)
+        Me.Controls.Add(Me.TextBoxFile)
+        Me.Controls.Add(Me.ButtonBrowseFile)
+        Me.Controls.Add(Me.LabelWorkgroupFile)
+        Me.Controls.Add(Me.TextBoxWorkgroupFile)
+        Me.Controls.Add(Me.ButtonBrowseWorkgroupFile)
+        Me.Controls.Add(Me.LabelUsername)
+        Me.Controls.Add(Me.TextBoxUsername)
+        Me.Controls.Add(Me.LabelPassword)
+        Me.Controls.Add(Me.TextBoxPassword)
+        Me.Controls.Add(Me.LabelDatabasePassword)
+        Me.Controls.Add(Me.TextBoxDatabasePassword)
+        Me.Controls.Add(Me.ButtonTest)
+        Me.Controls.Add(Me.TableLayoutPanel1)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "DatabaseAccess"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "Microsoft Access database"
+        Me.TableLayoutPanel1.ResumeLayout(False)
+        Me.TableLayoutPanel1.PerformLayout()
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+
+    Friend WithEvents LabelFile As System.Windows.Forms.Label
+    Friend WithEvents TextBoxFile As System.Windows.Forms.TextBox
+    Friend WithEvents ButtonBrowseFile As System.Windows.Forms.Button
+    Friend WithEvents LabelWorkgroupFile As System.Windows.Forms.Label
+    Friend WithEvents TextBoxWorkgroupFile As System.Windows.Forms.TextBox
+    Friend WithEvents ButtonBrowseWorkgroupFile As System.Windows.Forms.Button
+    Friend WithEvents LabelUsername As System.Windows.Forms.Label
+    Friend WithEvents TextBoxUsername As System.Windows.Forms.TextBox
+    Friend WithEvents LabelPassword As System.Windows.Forms.Label
+    Friend WithEvents TextBoxPassword As System.Windows.Forms.TextBox
+    Friend WithEvents LabelDatabasePassword As System.Windows.Forms.Label
+    Friend WithEvents TextBoxDatabasePassword As System.Windows.Forms.TextBox
+    Friend WithEvents ButtonTest As System.Windows.Forms.Button
+    Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents OK_Button As System.Windows.Forms.Button
+    Friend WithEvents Cancel_Button As System.Windows.Forms.Button
+    Friend WithEvents OpenFileDialog1 As System.Windows.Forms.OpenFileDialog
+
+End Class

@@ -1,0 +1,157 @@
+''' <summary>
+''' The connection to a SQL Server: the server, Windows or SQL Server sign-in, and the
+''' database. OK signs in and lists the tables before it closes.
+''' </summary>
+Public Class DatabaseSQLServer
+
+    Private _id As Double
+
+    Public Property DataConnection() As DataServer.DataConnection
+        Get
+            ' Each read builds a new connection from the stored id and the current values. The id is
+            ' 0 if no connection was ever assigned.
+            Dim connection As New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Connection, -1)
+            connection.Type = enumConnectionTypes.MicrosoftSQLServer
+            With connection.MicrosoftSQLServer
+                .Server = Server
+                .UseNTSecurity = UseNTSecurity
+                .Username = Username
+                .Password = Password
+                .Database = Database
+                .UseUsernameAndPassword = Not UseNTSecurity
+            End With
+            Return connection
+        End Get
+        Set(value As DataServer.DataConnection)
+            _id = value.ID
+            ' Without settings of this type only the id is taken.
+            If value.MicrosoftSQLServer IsNot Nothing Then
+                Server = value.MicrosoftSQLServer.Server
+                UseNTSecurity = value.MicrosoftSQLServer.UseNTSecurity
+                Username = value.MicrosoftSQLServer.Username
+                Password = value.MicrosoftSQLServer.Password
+                Database = value.MicrosoftSQLServer.Database
+            End If
+        End Set
+    End Property
+
+#Region " Properties "
+
+    Public Property Server() As String
+        Get
+            Return TextBoxServer.Text
+        End Get
+        Set(value As String)
+            TextBoxServer.Text = value
+        End Set
+    End Property
+
+    Public Property UseNTSecurity() As Boolean
+        Get
+            Return CheckBoxUseNTSecurity.Checked
+        End Get
+        Set(value As Boolean)
+            CheckBoxUseNTSecurity.Checked = value
+        End Set
+    End Property
+
+    Public Property Username() As String
+        Get
+            Return TextBoxUsername.Text
+        End Get
+        Set(value As String)
+            TextBoxUsername.Text = value
+        End Set
+    End Property
+
+    Public Property Password() As String
+        Get
+            Return TextBoxPassword.Text
+        End Get
+        Set(value As String)
+            TextBoxPassword.Text = value
+        End Set
+    End Property
+
+    Public Property Database() As String
+        Get
+            Return TextBoxDatabase.Text
+        End Get
+        Set(value As String)
+            TextBoxDatabase.Text = value
+        End Set
+    End Property
+
+#End Region
+
+    ''' <summary>
+    ''' The message asking for the first required value left empty; "" when all are there.
+    ''' </summary>
+    Private Function MissingValue() As String
+        If If(Server, "").Trim = "" Then Return "Enter the server."
+        If Not UseNTSecurity AndAlso If(Username, "").Trim = "" Then Return "Enter the user name, or use Windows authentication."
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Signs in and lists the tables; any failure is thrown to the caller.
+    ''' </summary>
+    Private Function TestConnection() As Boolean
+        Try
+            Cursor.Current = Cursors.WaitCursor
+            Me.UseWaitCursor = True
+            DataConnection.MicrosoftSQLServer.DataObjects()
+            Cursor.Current = Cursors.Default
+            Me.UseWaitCursor = False
+            Return True
+        Catch ex As Exception
+            ' The cursor is restored before the error goes to the caller's message.
+            Cursor.Current = Cursors.Default
+            Me.UseWaitCursor = False
+            Throw
+        End Try
+    End Function
+
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+        ' A required value left empty keeps the dialog open, and so does a failed test.
+        Dim Missing As String = MissingValue()
+        If Missing <> "" Then
+            If _ProductCapabilities_ShowMessageBox Then MsgBox(Missing, MsgBoxStyle.Exclamation, _ProgramName)
+            Exit Sub
+        End If
+        Try
+            If TestConnection() Then
+                Me.DialogResult = System.Windows.Forms.DialogResult.OK
+                Me.Close()
+            End If
+        Catch ex As Exception
+            If _ProductCapabilities_ShowMessageBox Then MsgBox("Test failed. " & ex.Message, MsgBoxStyle.Exclamation, _ProgramName)
+        End Try
+    End Sub
+
+    Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel_Button.Click
+        Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.Close()
+    End Sub
+
+    Private Sub ButtonTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonTest.Click
+        Dim Missing As String = MissingValue()
+        Try
+            If Missing <> "" Then Throw New Exception(Missing)
+            If TestConnection() AndAlso _ProductCapabilities_ShowMessageBox Then MsgBox("Successfully tested.", MsgBoxStyle.Information, _ProgramName)
+        Catch ex As Exception
+            If _ProductCapabilities_ShowMessageBox Then MsgBox("Test failed. " & ex.Message, MsgBoxStyle.Exclamation, _ProgramName)
+        End Try
+    End Sub
+
+    Private Sub CheckBoxUseNTSecurity_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles CheckBoxUseNTSecurity.CheckedChanged
+        ' With Windows authentication the user name and password are not used.
+        TextBoxUsername.Enabled = Not UseNTSecurity
+        TextBoxPassword.Enabled = Not UseNTSecurity
+    End Sub
+
+    Private Sub DatabaseSQLServer_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        Me.Icon = My.Resources.ProductIcon
+    End Sub
+
+End Class

@@ -1,0 +1,103 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Xunit
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The connection list's dialogs as Connections.6.vb to .8.vb use them: DataConnection in, shown,
+''' OK clicked, DataConnection out. Message boxes are off, so a refused OK leaves the dialog open
+''' (DialogTests.ClickOK then closes it with Cancel).
+''' </summary>
+<Collection("Started add-in")>
+Public Class ConnectionDialogTests
+    Private ReadOnly _AddIn As StartedAddIn
+    Private ReadOnly _Pres As PowerPoint.Presentation
+
+    Public Sub New(AddIn As StartedAddIn)
+        _AddIn = AddIn
+        _ProductCapabilities_ShowMessageBox = False
+        _Pres = _AddIn.App.Presentations.Add()
+    End Sub
+
+    Private Function NewConnection(ByVal Type As DataServer.enumConnectionTypes, ByVal Level As DataServer.enumConnectionLevel) As DataServer.DataConnection
+        Dim c As New DataServer.DataConnection(_Pres, 7, "", Level, -1)
+        c.Type = Type
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub TheXMLConnectionRefusesAnEmptyOrUnreadableFileAndHandsBackTheFile()
+        Dim d As New XMLConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Connection)}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+
+        d = New XMLConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Connection), .Filename = Path.Combine(Path.GetTempPath, "no such file.xml")}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+
+        Dim File As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.xml")
+        IO.File.WriteAllText(File, "<Sales><Row><Region>North</Region><Amount>5</Amount></Row></Sales>")
+        d = New XMLConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Connection), .Filename = File}
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(d, d.OK_Button))
+        Dim c As DataServer.DataConnection = d.DataConnection
+        Assert.Equal(DataServer.enumConnectionTypes.XMLFile, c.Type)
+        Assert.Equal(7.0, c.ID)
+        Assert.Equal(File, c.XMLFile.Filename)
+        Assert.True(c.Level1Completed)
+    End Sub
+
+    <Fact>
+    Public Sub TheSQLServerDialogAsksForAUserNameOnlyWithoutWindowsAuthentication()
+        Dim d As New DatabaseSQLServer With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftSQLServer, DataServer.enumConnectionLevel.Connection), .Server = "127.0.0.1"}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+
+        d.UseNTSecurity = True
+        Dim c As DataServer.DataConnection = d.DataConnection
+        Assert.True(c.MicrosoftSQLServer.UseNTSecurity)
+        Assert.False(c.MicrosoftSQLServer.UseUsernameAndPassword)
+        Assert.True(c.Level1Completed)
+    End Sub
+
+    <Fact>
+    Public Sub AMissingWorkbookIsRefused()
+        Dim d As New ExcelConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.Excel, DataServer.enumConnectionLevel.Connection), .Filename = "no such workbook.xlsx"}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+
+        Dim File As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.xlsx")
+        IO.File.WriteAllText(File, "")
+        d = New ExcelConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.Excel, DataServer.enumConnectionLevel.Connection), .Filename = File}
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(d, d.OK_Button))
+        Assert.Equal(File, d.DataConnection.Excel.Filename)
+    End Sub
+
+    <Fact>
+    Public Sub TheWeatherQueryKeepsTheCallersLocationAndTheSettingsItDoesNotShow()
+        Dim Stored As DataServer.DataConnection = NewConnection(DataServer.enumConnectionTypes.DataPointWeather, DataServer.enumConnectionLevel.Query)
+        Stored.DataPointWeather.SortData = True
+        Stored.DataPointWeather.FilterString = "Temperature > 20"
+
+        Dim d As New DataPointWeather
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+
+        d = New DataPointWeather With {.WeatherLocation = "Gent", .Language = "nl"}
+        d.DataConnection = Stored
+        d.CelciusOrFahrenheit = "F"
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(d, d.OK_Button))
+        Dim c As DataServer.DataConnection = d.DataConnection
+        Assert.Equal(DataServer.enumConnectionLevel.Query, c.Level)
+        Assert.Equal("Gent", c.DataPointWeather.WeatherLocation)
+        Assert.Equal("nl", c.DataPointWeather.Language)
+        Assert.Equal("F", c.DataPointWeather.CelciusOrFahrenheit)
+        Assert.True(c.DataPointWeather.SortData)
+        Assert.Equal("Temperature > 20", c.DataPointWeather.FilterString)
+
+        Stored.DataPointWeather.WeatherLocation = "Brugge"
+        d.DataConnection = Stored
+        Assert.Equal("Brugge", d.WeatherLocation)
+    End Sub
+
+    <Fact>
+    Public Sub AnOutlookConnectionWithoutAFolderIsRefused()
+        Dim d As New MicrosoftOutlook With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftOutlook, DataServer.enumConnectionLevel.Connection)}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+    End Sub
+
+End Class
