@@ -138,6 +138,7 @@ namespace SshTransport
 			new CharsetInfo(30, "latin5", "latin5_turkish_ci", true, true, 1, "latin5", "latin5", 1, "latin5_turkish_ci", 1),
 			new CharsetInfo(32, "armscii8", "armscii8_general_ci", true, true, 1, "latin1", "Cp1252", 1, "armscii8_general_ci", 1),
 			new CharsetInfo(33, "utf8", "utf8_general_ci", true, true, 1, "utf-8", "utf-8", 1, "UTF-8 Unicode", 3),
+			new CharsetInfo(33, "utf8mb3", "utf8mb3_general_ci", true, true, 1, "utf-8", "utf-8", 1, "UTF-8 Unicode", 3),
 			new CharsetInfo(35, "ucs2", "ucs2_general_ci", true, true, 1, "UTF-16BE", "UnicodeBig", 1, "ucs2_general_ci", 2),
 			new CharsetInfo(36, "cp866", "cp866_general_ci", true, true, 1, "cp866", "cp866", 1, "cp866_general_ci", 1),
 			new CharsetInfo(37, "keybcs2", "keybcs2_general_ci", true, true, 1, "latin1", "Cp852", 1, "keybcs2_general_ci", 1),

@@ -99,6 +99,7 @@ AddCharset("utf32","utf-32BE",12001,4);
 // utf8 and utf8mb4 share code page 65001 and differ only in the byte count, 3 against 4. Four-byte
 // characters such as emoji need the utf8mb4 entry.
 AddCharset("utf8","utf-8",65001,3);
+AddCharset("utf8mb3","utf-8",65001,3);
 AddCharset("utf8mb4","utf-8",65001,4);
 AddCharset("win1250","windows-1250",1250,1);
 AddCharset("win1251","windows-1251",1251,1);

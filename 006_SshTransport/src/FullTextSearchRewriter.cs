@@ -22,7 +22,7 @@ namespace SshTransport
 						sqlCollection.AddAll(expressions);
 						// The search mode clause is appended as a last string argument after the
 						// original ones.
-						sqlCollection.Add(new SqlValueExpression(new SqlValue(SqlValueType.STRING, text)));
+						sqlCollection.Add(new SqlValueExpression(new SqlValue(EvdeFen.Sql.SqlValueType.STRING, text)));
 						SqlFormulaColumn left = new SqlFormulaColumn("MATCH", sqlCollection);
 						return new SqlCriteria(left, criteria.GetOperator(), "PREDICT TRUE", criteria.GetRight());
 					}

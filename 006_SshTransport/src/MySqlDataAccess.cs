@@ -997,14 +997,14 @@ namespace SshTransport
 			{
 				// An empty result is produced by adding the criterion 0 = 1, which returns column
 				// metadata with no rows.
-				if (resultSetType == IResultSet.TYPE_EMPTY)
+				if (resultSetType == ResultSetTypes.TYPE_EMPTY)
 				{
 					SqlBuilder builder = SqlBuilder.CreateBuilder("MySQL");
 					builder.SetStatement(query.GetQuery().GetStatement());
 					builder.SetCriteria(new SqlCriteria(new SqlValueExpression(SqlValueType.NUMBER, "0"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.NUMBER, "1")));
 					sql = builder.Build();
 				}
-				else if (resultSetType == IResultSet.TYPE_COUNT)
+				else if (resultSetType == ResultSetTypes.TYPE_COUNT)
 				{
 					SqlBuilder builder = SqlBuilder.CreateBuilder("MySQL");
 					builder.SetStatement(query.GetQuery().GetStatement());

@@ -30,7 +30,7 @@ namespace MySQL.Tests
             handle = new ProviderDataConnection("tests");
             handle.SetParameters(properties);
             handle.Open();
-            Run("CREATE TABLE " + table + " (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50))");
+            Run("CREATE TABLE " + table + " (id INT PRIMARY KEY, name VARCHAR(50))");
         }
 
         public void Dispose()
@@ -44,7 +44,7 @@ namespace MySQL.Tests
             QueryParameterCollection parameters = new QueryParameterCollection();
             for (int i = 0; i < nameValues.Length; i += 2)
             {
-                parameters.Add(new QueryParameter((string)nameValues[i], (int)DbType.String, 0, nameValues[i + 1]));
+                parameters.Add(new QueryParameter((string)nameValues[i], ColumnInfo.DATA_TYPE_VARCHAR, QueryParameter.INPUT, nameValues[i + 1]));
             }
             return handle.ExecuteQuery(1, sql, parameters, 0);
         }
@@ -52,10 +52,10 @@ namespace MySQL.Tests
         [Fact]
         public void TheAddInsTableListFillsADataTable()
         {
-            Run("INSERT INTO " + table + " (name) VALUES ('x')");
+            Run("INSERT INTO " + table + " (id, name) VALUES (1, 'x')");
 
             DataTable tables = new DataTable();
-            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA=@schema ", "@schema", MariaDbTests.Database), null, CommandBehavior.Default))
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT * FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA=@schema ", "schema", MariaDbTests.Database), null, CommandBehavior.Default))
             {
                 tables.Load(reader);
             }
@@ -66,7 +66,7 @@ namespace MySQL.Tests
         [Fact]
         public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
         {
-            Assert.Equal(2, Run("INSERT INTO " + table + " (name) VALUES (@a), (@b)", "a", "first", "b", "second").GetRowsAffected());
+            Assert.Equal(2, Run("INSERT INTO " + table + " (id, name) VALUES (1, @a), (2, @b)", "a", "first", "b", "second").GetRowsAffected());
             Assert.Equal(1, Run("DELETE FROM " + table + " WHERE name = @a", "a", "second").GetRowsAffected());
 
             using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT id, name FROM " + table), null, CommandBehavior.Default))

@@ -82,25 +82,51 @@ namespace System.Data.CData.MySQL
 			int type = 1;
 			if (commandType == CommandType.TableDirect) text = "SELECT * FROM " + CommandText;
 			else if (commandType == CommandType.StoredProcedure) type = 4;
-			return connection.DataConnection.ExecuteQuery(type, text, DeriveParameters(), 0);
+			int resultType = (behavior & CommandBehavior.SchemaOnly) != 0 ? ResultSetTypes.TYPE_EMPTY : 0;
+			return connection.DataConnection.ExecuteQuery(type, text, DeriveParameters(), resultType);
 		}
 
 		/// <summary>
-		/// The parameters as the engine takes them: names without '@', direction as mode (input 0,
-		/// output 1, input-output 2), DateTime and DBNull values as the engine's values.
+		/// The parameters as the engine takes them: names without '@', the direction as
+		/// QueryParameter.INPUT/OUTPUT/INPUT_OUTPUT/RETURN_VALUE, the type as a ColumnInfo data type,
+		/// DBNull as null.
 		/// </summary>
 		internal global::EvdeFen.Sql.QueryParameterCollection DeriveParameters()
 		{
 			global::EvdeFen.Sql.QueryParameterCollection list = new global::EvdeFen.Sql.QueryParameterCollection();
 			foreach (MySQLParameter p in parameters)
 			{
-				int mode = p.Direction == ParameterDirection.Input ? 0 : p.Direction == ParameterDirection.InputOutput ? 2 : 1;
+				int direction = global::EvdeFen.Sql.QueryParameter.INPUT;
+				switch (p.Direction)
+				{
+					case ParameterDirection.Output: direction = global::EvdeFen.Sql.QueryParameter.OUTPUT; break;
+					case ParameterDirection.InputOutput: direction = global::EvdeFen.Sql.QueryParameter.INPUT_OUTPUT; break;
+					case ParameterDirection.ReturnValue: direction = global::EvdeFen.Sql.QueryParameter.RETURN_VALUE; break;
+				}
 				object value = p.Value == DBNull.Value ? null : p.Value;
-				int type = (int)DbType.Object;
-				if (value != null) type = (int)p.DbType;
-				list.Add(new global::EvdeFen.Sql.QueryParameter(p.GetUnprefixedName(), type, mode, value));
+				list.Add(new global::EvdeFen.Sql.QueryParameter(p.GetUnprefixedName(), DataTypeOf(p.DbType), direction, value));
 			}
 			return list;
+		}
+
+		private static int DataTypeOf(DbType type)
+		{
+			switch (type)
+			{
+				case DbType.Binary: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_BINARY;
+				case DbType.Boolean: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_BOOLEAN;
+				case DbType.Byte: case DbType.SByte: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_TINYINT;
+				case DbType.Int16: case DbType.UInt16: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_SMALLINT;
+				case DbType.Int32: case DbType.UInt32: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_INTEGER;
+				case DbType.Int64: case DbType.UInt64: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_BIGINT;
+				case DbType.Decimal: case DbType.Currency: case DbType.VarNumeric: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_DECIMAL;
+				case DbType.Double: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_DOUBLE;
+				case DbType.Single: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_FLOAT;
+				case DbType.Date: case DbType.DateTime: case DbType.DateTime2: case DbType.DateTimeOffset: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_DATE;
+				case DbType.Time: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_TIME;
+				case DbType.Object: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_NOT_SPECIFIED;
+				default: return global::EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR;
+			}
 		}
 
 		public override int ExecuteNonQuery()
