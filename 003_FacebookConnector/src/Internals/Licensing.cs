@@ -37,6 +37,12 @@ namespace FacebookConnector
 			}
 		}
 
+		/// <summary>This machine's node id (as A()).</summary>
+		internal static string GetNodeId()
+		{
+			return A();
+		}
+
 		/// <summary>Replaces every byte <paramref name="from"/> of a placeholder key by <paramref name="to"/>.</summary>
 		internal static void E(byte[] key, byte from, byte to)
 		{

@@ -345,6 +345,83 @@ namespace FacebookConnector
 			return GetIntProperty(name, defaultValue);
 		}
 
+		/// <summary>The folder of the table definitions (Location), by default the Schema folder beside the assembly.</summary>
+		public string aM()
+		{
+			string location = GetConnectionProperty("location");
+			if (!Strings.vN(location))
+			{
+				return Environment.ExpandEnvironmentVariables(location);
+			}
+			return System.IO.Path.Combine(System.IO.Path.GetDirectoryName(typeof(ConnectionSession).Assembly.Location), "Schema");
+		}
+
+		/// <summary>Sets a setting (E).</summary>
+		public void E(string name, string value)
+		{
+			SetConnectionProperty(name, value);
+		}
+
+		/// <summary>Writes a line to the log (tY).</summary>
+		public void tY(string message, int level)
+		{
+			LogMessage(message, level);
+		}
+
+		/// <summary>Whether the provider has a feature (se): one of ProviderSettings.GetFeatures.</summary>
+		public bool se(string feature)
+		{
+			return Array.IndexOf(ProviderSettings.GetFeatures().Split(','), feature) >= 0;
+		}
+
+		/// <summary>A boolean engine option (sl).</summary>
+		public bool sl(DbOptions option)
+		{
+			return ConnectorConfiguration.optionBuilder.GetConfigAsBoolean(option, false);
+		}
+
+		/// <summary>An engine option (sC).</summary>
+		public object sC(DbOptions option)
+		{
+			return ConnectorConfiguration.optionBuilder.GetConfigAsObject(option);
+		}
+
+		/// <summary>An engine option or its default (d).</summary>
+		public object d(DbOptions option, object defaultValue)
+		{
+			return ConnectorConfiguration.optionBuilder.GetConfigAsObject(option, defaultValue);
+		}
+
+		/// <summary>An integer engine option or its default (x).</summary>
+		public int x(DbOptions option, int defaultValue)
+		{
+			return ConnectorConfiguration.optionBuilder.GetConfigAsInteger(option, defaultValue);
+		}
+
+		/// <summary>The columns of a table (x).</summary>
+		public ColumnMetadata x(string catalog, string schema, string table)
+		{
+			return new ColumnMetadata(GetColumns(catalog, schema, table));
+		}
+
+		/// <summary>The engine options of the provider (XJ).</summary>
+		public DbOption XJ()
+		{
+			return ConnectorConfiguration.optionBuilder.Build();
+		}
+
+		/// <summary>Whether identifiers are reported in upper case (aY).</summary>
+		public bool aY()
+		{
+			return tp("uppercaseidentifiers", false);
+		}
+
+		/// <summary>The timeout in seconds (ah).</summary>
+		public int ah()
+		{
+			return GetConnectionTimeout();
+		}
+
 		/// <summary>A boolean setting (tp) or its default.</summary>
 		public bool tp(string name, bool defaultValue)
 		{
