@@ -64,6 +64,29 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void APreparedInsertRunsOncePerParameterSet()
+        {
+            SQLQuery insert = handle.PrepareQuery(1, "INSERT INTO " + table + " (id, name) VALUES (?, ?)");
+            Assert.True(insert.IsPrepared());
+
+            for (int id = 1; id <= 2; id++)
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("p1", ColumnInfo.DATA_TYPE_VARCHAR, QueryParameter.INPUT, id.ToString()));
+                values.Add(new QueryParameter("p2", ColumnInfo.DATA_TYPE_VARCHAR, QueryParameter.INPUT, "it's " + id));
+                Assert.Equal(1, handle.ExecuteQuery(insert, values, 0).GetRowsAffected());
+            }
+
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT name FROM " + table + " ORDER BY id"), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal("it's 1", reader.GetString(0));
+                Assert.True(reader.Read());
+                Assert.Equal("it's 2", reader.GetString(0));
+            }
+        }
+
+        [Fact]
         public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
         {
             Assert.Equal(2, Run("INSERT INTO " + table + " (id, name) VALUES (1, @a), (2, @b)", "a", "first", "b", "second").GetRowsAffected());

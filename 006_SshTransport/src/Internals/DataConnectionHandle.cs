@@ -103,8 +103,24 @@ namespace SshTransport
 		/// </summary>
 		public IResultSet ExecuteQuery(int commandType, string sql, QueryParameterCollection parameters, int behavior)
 		{
-			if (logSink != null) logSink.Write(2, "Executing: " + sql);
+			return ExecuteQuery(new SQLQuery(SqlParser.Parse(sql), commandType), parameters, behavior);
+		}
+
+		/// <summary>
+		/// Prepares a statement on the server where the data access does so (INSERT, UPDATE and
+		/// DELETE); the returned query is run again and again by ExecuteQuery.
+		/// </summary>
+		public SQLQuery PrepareQuery(int commandType, string sql)
+		{
 			SQLQuery query = new SQLQuery(SqlParser.Parse(sql), commandType);
+			IResultSet prepared = GetAccess().PrepareQuery(query);
+			if (prepared != null) query.SetPrepared(prepared);
+			return query;
+		}
+
+		public IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
+		{
+			if (logSink != null) logSink.Write(2, "Executing: " + query.GetQuery().GetOriginal());
 			IResultSet result = GetAccess().ExecuteQuery(query, parameters, behavior);
 			lastRowsAffected = result == null ? -1 : result.GetRowsAffected();
 			return result;

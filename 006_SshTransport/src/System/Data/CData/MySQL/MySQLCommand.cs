@@ -20,6 +20,8 @@ namespace System.Data.CData.MySQL
 		private bool designTimeVisible = true;
 		private UpdateRowSource updatedRowSource = UpdateRowSource.None;
 		private MySQLDataReader currentReader;
+		private global::EvdeFen.Sql.SQLQuery preparedQuery;
+		private string preparedText;
 
 		public MySQLCommand() : this("", null) { }
 		public MySQLCommand(string commandText) : this(commandText, null) { }
@@ -63,7 +65,24 @@ namespace System.Data.CData.MySQL
 		public override UpdateRowSource UpdatedRowSource { get { return updatedRowSource; } set { updatedRowSource = value; } }
 
 		public override void Cancel() { }
-		public override void Prepare() { }
+
+		/// <summary>
+		/// Prepares the statement on the server (INSERT, UPDATE and DELETE); later executions of the
+		/// same text send only the parameter values. Without an open connection this does nothing.
+		/// </summary>
+		public override void Prepare()
+		{
+			if (connection == null || connection.State != ConnectionState.Open || commandType != CommandType.Text) return;
+			try
+			{
+				preparedQuery = connection.DataConnection.PrepareQuery(1, CommandText);
+				preparedText = CommandText;
+			}
+			catch (Exception e)
+			{
+				throw ExceptionTranslator.Translate(e);
+			}
+		}
 
 		protected override DbParameter CreateDbParameter() { return new MySQLParameter(); }
 		public new MySQLParameter CreateParameter() { return new MySQLParameter(); }
@@ -83,6 +102,10 @@ namespace System.Data.CData.MySQL
 			if (commandType == CommandType.TableDirect) text = "SELECT * FROM " + CommandText;
 			else if (commandType == CommandType.StoredProcedure) type = 4;
 			int resultType = (behavior & CommandBehavior.SchemaOnly) != 0 ? ResultSetTypes.TYPE_EMPTY : 0;
+			if (preparedQuery != null && preparedText == CommandText && commandType == CommandType.Text)
+			{
+				return connection.DataConnection.ExecuteQuery(preparedQuery, DeriveParameters(), resultType);
+			}
 			return connection.DataConnection.ExecuteQuery(type, text, DeriveParameters(), resultType);
 		}
 
