@@ -130,4 +130,33 @@ Public Class DialogTests
                      RSSFeedBrowser.FeedLinks("http://127.0.0.1/feed", "<?xml version=""1.0""?><rss version=""2.0""></rss>"))
     End Sub
 
+    <Fact>
+    Public Sub SettingsTurnTheTipsOffAndShowThemAllAgain()
+        Dim Saved As Boolean() = {MySettings.Default.ShowTipShapeTable, MySettings.Default.ShowTipSlideScrolling, MySettings.Default.WriteToLogfile}
+        Try
+            MySettings.Default.ShowTipShapeTable = True
+            MySettings.Default.ShowTipSlideScrolling = False
+            Dim d As New Settings
+            Assert.True(d.ShowTips)
+            d.ShowTips = False
+            Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+            Assert.False(MySettings.Default.ShowTipShapeTable)
+
+            modVariables.Instance_ShowTipShapeTable = False
+            d = New Settings
+            Assert.False(d.ShowTips)
+            d.ShowTips = True
+            AddHandler d.Shown, Sub() d.ButtonShowAllTipsAgain.PerformClick()
+            Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+            Assert.True(MySettings.Default.ShowTipShapeTable)
+            Assert.True(MySettings.Default.ShowTipSlideScrolling)
+            Assert.True(modVariables.Instance_ShowTipShapeTable)
+            Assert.Equal(MySettings.Default.WriteToLogfile, d.WriteToLogfile)
+        Finally
+            MySettings.Default.ShowTipShapeTable = Saved(0)
+            MySettings.Default.ShowTipSlideScrolling = Saved(1)
+            MySettings.Default.WriteToLogfile = Saved(2)
+        End Try
+    End Sub
+
 End Class
