@@ -87,6 +87,26 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AProcedureCallGivesItsOutputParameter()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT) SET b = a * 2");
+            try
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("a", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.INPUT, 21));
+                values.Add(new QueryParameter("b", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.OUTPUT, null));
+                IResultSet result = handle.ExecuteQuery(4, "EXEC " + procedure, values, 0);
+
+                Assert.Equal(42, Convert.ToInt32(((ISPResultSet)result).GetOutputValue("b", ColumnInfo.DATA_TYPE_INTEGER)));
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
         {
             Assert.Equal(2, Run("INSERT INTO " + table + " (id, name) VALUES (1, @a), (2, @b)", "a", "first", "b", "second").GetRowsAffected());

@@ -100,7 +100,12 @@ namespace System.Data.CData.MySQL
 			string text = CommandText;
 			int type = 1;
 			if (commandType == CommandType.TableDirect) text = "SELECT * FROM " + CommandText;
-			else if (commandType == CommandType.StoredProcedure) type = 4;
+			else if (commandType == CommandType.StoredProcedure)
+			{
+				// A procedure is named alone; the engine reads it as an EXEC call.
+				text = "EXEC " + CommandText;
+				type = 4;
+			}
 			int resultType = (behavior & CommandBehavior.SchemaOnly) != 0 ? ResultSetTypes.TYPE_EMPTY : 0;
 			if (preparedQuery != null && preparedText == CommandText && commandType == CommandType.Text)
 			{
