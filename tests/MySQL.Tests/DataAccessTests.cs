@@ -107,6 +107,17 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void GetSchemaListsTheTableAndItsColumns()
+        {
+            DataTable tables = handle.GetSchema("Tables", new string[] { null, MariaDbTests.Database, table });
+            Assert.Equal(1, tables.Rows.Count);
+            Assert.Equal(table, tables.Rows[0]["TABLE_NAME"]);
+
+            DataTable columns = handle.GetSchema("Columns", new string[] { null, MariaDbTests.Database, table });
+            Assert.Equal(new[] { "id", "name" }, columns.Rows.Cast<DataRow>().Select(row => (string)row["COLUMN_NAME"]).ToArray());
+        }
+
+        [Fact]
         public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
         {
             Assert.Equal(2, Run("INSERT INTO " + table + " (id, name) VALUES (1, @a), (2, @b)", "a", "first", "b", "second").GetRowsAffected());

@@ -146,7 +146,11 @@ namespace SshTransport
 				bool views = SecurityHelpers.EqualsIgnoreCase(collection, SchemaCollections.Views);
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("TABLE_TYPE");
 				foreach (TableInfo info in views ? GetViews(r0, r1, r2) : GetTables(r0, r1, r2))
-					table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetTableType());
+				{
+					// The data access lists every table of the database; the name restriction is applied here.
+					if (r2 == null || SecurityHelpers.EqualsIgnoreCase(r2, info.GetTableName()))
+						table.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetTableType());
+				}
 			}
 			else if (SecurityHelpers.EqualsIgnoreCase(collection, SchemaCollections.Columns))
 			{
