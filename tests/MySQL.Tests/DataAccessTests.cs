@@ -118,6 +118,21 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void ARolledBackTransactionLeavesNoRow()
+        {
+            handle.SetTransactionLevel((int)IsolationLevel.ReadCommitted);
+            handle.BeginTransaction();
+            Run("INSERT INTO " + table + " (id, name) VALUES (1, 'gone')");
+            handle.RollbackTransaction();
+
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT COUNT(*) FROM " + table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal(0L, Convert.ToInt64(reader.GetValue(0)));
+            }
+        }
+
+        [Fact]
         public void InsertAndDeleteThroughTheDataAccessReportTheirCounts()
         {
             Assert.Equal(2, Run("INSERT INTO " + table + " (id, name) VALUES (1, @a), (2, @b)", "a", "first", "b", "second").GetRowsAffected());
