@@ -1,0 +1,181 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports Xunit
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The feed and OData providers read what a small server on this machine (127.0.0.1) serves into
+''' the add-in's tables.
+''' </summary>
+Public Class ProviderTests
+
+    Private Const RssFeed As String =
+        "<?xml version=""1.0""?>" &
+        "<rss version=""2.0"" xmlns:media=""http://search.yahoo.com/mrss/""><channel><title>News</title>" &
+        "<item><title>First item</title><link>http://127.0.0.1/1</link><author>ann@example.org</author>" &
+        "<category domain=""http://127.0.0.1/cat"">Local</category><description>&lt;b&gt;Bold&lt;/b&gt; text</description>" &
+        "<pubDate>Mon, 14 Dec 2026 10:00:00 GMT</pubDate><enclosure url=""http://127.0.0.1/1.jpg"" type=""image/jpeg""/>" &
+        "<media:thumbnail url=""http://127.0.0.1/1-thumb.jpg""/></item>" &
+        "<item><title>Second item</title><link>http://127.0.0.1/2</link>" &
+        "<pubDate>Sun, 13 Dec 2026 08:30:00 GMT</pubDate><enclosure url=""http://127.0.0.1/2.jpg"" type=""image/jpeg""/></item>" &
+        "</channel></rss>"
+
+    Private Const AtomFeed As String =
+        "<?xml version=""1.0""?>" &
+        "<feed xmlns=""http://www.w3.org/2005/Atom""><title>Log</title><id>urn:log</id><updated>2026-12-14T10:00:00Z</updated>" &
+        "<entry><title>Entry one</title><id>urn:1</id><link rel=""alternate"" href=""http://127.0.0.1/e1""/>" &
+        "<author><name>Bea</name></author><category term=""t1"" label=""Topic one""/>" &
+        "<published>2026-12-14T10:00:00Z</published><updated>2026-12-14T10:00:00Z</updated></entry>" &
+        "<entry><title>Entry two</title><id>urn:2</id><link href=""http://127.0.0.1/e2""/><updated>2026-12-12T09:00:00Z</updated></entry>" &
+        "</feed>"
+
+    Private Const ODataMetadata As String =
+        "<?xml version=""1.0""?>" &
+        "<edmx:Edmx Version=""1.0"" xmlns:edmx=""http://schemas.microsoft.com/ado/2007/06/edmx""><edmx:DataServices>" &
+        "<Schema Namespace=""Shop"" xmlns=""http://schemas.microsoft.com/ado/2008/09/edm"">" &
+        "<EntityType Name=""Product""><Key><PropertyRef Name=""ID""/></Key>" &
+        "<Property Name=""ID"" Type=""Edm.Int32"" Nullable=""false""/><Property Name=""Name"" Type=""Edm.String""/>" &
+        "<Property Name=""Price"" Type=""Edm.Double""/></EntityType>" &
+        "<EntityContainer Name=""Store""><EntitySet Name=""Products"" EntityType=""Shop.Product""/></EntityContainer>" &
+        "</Schema></edmx:DataServices></edmx:Edmx>"
+
+    Private Const ODataProducts As String =
+        "<?xml version=""1.0""?>" &
+        "<feed xmlns=""http://www.w3.org/2005/Atom"" xmlns:m=""http://schemas.microsoft.com/ado/2007/08/dataservices/metadata"" " &
+        "xmlns:d=""http://schemas.microsoft.com/ado/2007/08/dataservices""><title>Products</title>" &
+        "<entry><content type=""application/xml""><m:properties><d:ID m:type=""Edm.Int32"">1</d:ID><d:Name>Bread</d:Name>" &
+        "<d:Price m:type=""Edm.Double"">2.5</d:Price></m:properties></content></entry>" &
+        "<entry><content type=""application/xml""><m:properties><d:ID m:type=""Edm.Int32"">2</d:ID><d:Name>Milk</d:Name>" &
+        "<d:Price m:type=""Edm.Double"" m:null=""true""/></m:properties></content></entry>" &
+        "</feed>"
+
+    ''' <summary>
+    ''' Serves fixed documents by path until disposed. With a user set, a request without that
+    ''' user's basic authorization is refused with 401.
+    ''' </summary>
+    Private Class LocalServer
+        Implements IDisposable
+
+        Private ReadOnly _Listener As New HttpListener
+        Private ReadOnly _Pages As Dictionary(Of String, String)
+        Private ReadOnly _Authorization As String
+        Public ReadOnly BaseURL As String
+
+        Public Sub New(Pages As Dictionary(Of String, String), Optional User As String = Nothing, Optional Password As String = Nothing)
+            _Pages = Pages
+            If User IsNot Nothing Then _Authorization = "Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes(User & ":" & Password))
+            Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+            Probe.Start()
+            Dim Port As Integer = CType(Probe.LocalEndpoint, IPEndPoint).Port
+            Probe.Stop()
+            BaseURL = "http://127.0.0.1:" & Port & "/"
+            _Listener.Prefixes.Add(BaseURL)
+            _Listener.Start()
+            Dim Worker As New Thread(AddressOf Serve)
+            Worker.IsBackground = True
+            Worker.Start()
+        End Sub
+
+        Private Sub Serve()
+            Try
+                While _Listener.IsListening
+                    Dim Context As HttpListenerContext = _Listener.GetContext()
+                    Dim Body As String = Nothing
+                    If _Authorization IsNot Nothing AndAlso Context.Request.Headers("Authorization") <> _Authorization Then
+                        Context.Response.StatusCode = 401
+                    ElseIf Not _Pages.TryGetValue(Context.Request.Url.AbsolutePath, Body) Then
+                        Context.Response.StatusCode = 404
+                    Else
+                        Dim Bytes As Byte() = Encoding.UTF8.GetBytes(Body)
+                        Context.Response.ContentType = "application/xml; charset=utf-8"
+                        Context.Response.OutputStream.Write(Bytes, 0, Bytes.Length)
+                    End If
+                    Context.Response.Close()
+                End While
+            Catch ex As Exception
+                ' The listener was stopped.
+            End Try
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _Listener.Close()
+        End Sub
+    End Class
+
+    Private Shared Function NewPresentation() As PowerPoint.Presentation
+        Return New PowerPoint.Application().Presentations.Add()
+    End Function
+
+    Private Shared Function ReadFeed(URL As String) As DataTable
+        Dim Feed As New DP2010.DataProvider.RSSFeed(NewPresentation(), False, Nothing, "")
+        Feed.URL = URL
+        Return Feed.GetData()
+    End Function
+
+    <Fact>
+    Public Sub RssFeedIsReadIntoTheItemsTable()
+        Using Server As New LocalServer(New Dictionary(Of String, String) From {{"/rss", RssFeed}})
+            Dim Data As DataTable = ReadFeed(Server.BaseURL & "rss")
+
+            Assert.Equal(2, Data.Rows.Count)
+            Assert.Equal({1.0, 2.0}, Data.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r("Sequence"))).ToArray())
+            Assert.Equal("First item", Data.Rows(0)("Title"))
+            Assert.Equal("http://127.0.0.1/1", Data.Rows(0)("Link"))
+            Assert.Equal("ann@example.org", Data.Rows(0)("Author"))
+            Assert.Equal("Local", Data.Rows(0)("Category"))
+            Assert.Equal("http://127.0.0.1/cat", Data.Rows(0)("CategoryDomain"))
+            ' Markup is removed by default.
+            Assert.Equal("Bold text", Data.Rows(0)("Description"))
+            Assert.Equal(New DateTime(2026, 12, 14, 10, 0, 0), CDate(Data.Rows(0)("PubDate")).ToUniversalTime())
+            ' A media thumbnail replaces the enclosure; an item without one keeps its enclosure.
+            Assert.Equal("http://127.0.0.1/1-thumb.jpg", Data.Rows(0)("EnclosureURL"))
+            Assert.Equal("http://127.0.0.1/2.jpg", Data.Rows(1)("EnclosureURL"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AtomFeedFallsBackToTheAtomReader()
+        Using Server As New LocalServer(New Dictionary(Of String, String) From {{"/atom", AtomFeed}})
+            Dim Data As DataTable = ReadFeed(Server.BaseURL & "atom")
+
+            ' The Atom table has no Comments, Description or SourceURL columns.
+            Assert.False(Data.Columns.Contains("Description"))
+            Assert.Equal(2, Data.Rows.Count)
+            Assert.Equal("Entry one", Data.Rows(0)("Title"))
+            Assert.Equal("Bea", Data.Rows(0)("Author"))
+            Assert.Equal("Topic one", Data.Rows(0)("Category"))
+            Assert.Equal("t1", Data.Rows(0)("CategoryDomain"))
+            Assert.Equal("http://127.0.0.1/e1", Data.Rows(0)("Link"))
+            Assert.Equal("http://127.0.0.1/e2", Data.Rows(1)("Link"))
+            Assert.Equal(New DateTime(2026, 12, 14, 10, 0, 0), CDate(Data.Rows(0)("PubDate")).ToUniversalTime())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ODataEntitySetIsReadWithTheSchemaTypes()
+        Dim Pages As New Dictionary(Of String, String) From {{"/shop/$metadata", ODataMetadata}, {"/shop/Products", ODataProducts}}
+        Using Server As New LocalServer(Pages, "reader", "secret")
+            Dim Provider As New DP2010.DataProvider.oData(NewPresentation(), False, Nothing, "")
+            Provider.URI = Server.BaseURL & "shop"
+            ' The entity set is found whatever the letter case.
+            Provider.DataTable = "products"
+            Provider.AuthenticationScheme = "Basic"
+            Provider.Username = "reader"
+            Provider.Password = "secret"
+
+            Dim Data As DataTable = Provider.GetData()
+
+            Assert.Equal(GetType(Integer), Data.Columns("ID").DataType)
+            Assert.Equal(GetType(Double), Data.Columns("Price").DataType)
+            Assert.Equal(2, Data.Rows.Count)
+            Assert.Equal(1, Data.Rows(0)("ID"))
+            Assert.Equal("Bread", Data.Rows(0)("Name"))
+            Assert.Equal(2.5, Data.Rows(0)("Price"))
+            ' An empty value leaves the cell empty.
+            Assert.Equal(DBNull.Value, Data.Rows(1)("Price"))
+        End Using
+    End Sub
+
+End Class
