@@ -232,14 +232,17 @@ namespace SshTransport
 			return packet;
 		}
 
-		/// <summary>ColumnInfo data type of a MySQL column type.</summary>
+		/// <summary>
+		/// ColumnInfo data type of a MySQL column type; an unsigned integer gets the next wider
+		/// type so that its values fit.
+		/// </summary>
 		public static int l(int type, int length, bool unsigned, bool binary)
 		{
 			switch (type)
 			{
 				case 0: case 246: return 7;
-				case 1: return length == 1 ? 3 : 2;
-				case 2: return 10;
+				case 1: return length == 1 ? 3 : (unsigned ? 10 : 2);
+				case 2: return unsigned ? 11 : 10;
 				case 3: return unsigned ? 12 : 11;
 				case 9: return 11;
 				case 8: return unsigned ? 7 : 12;
