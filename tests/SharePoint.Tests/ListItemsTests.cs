@@ -33,10 +33,42 @@ namespace SharePoint.Tests
             return new ColumnResolver(new[] { Column("ID", "ID", "Counter"), Column("Title", "Title", "Text"), Column("Due Date", "DueDate", "DateTime"), Column("Percent", "PercentComplete", "Number") });
         }
 
-        private static string Caml(string sql)
+        private static string Caml(string sql, string version = "sharepoint2013")
         {
             SqlParser parser = SqlParser.Parse(sql);
-            return new CamlQueryBuilder().BuildViewQuery("CAMLQuery", parser.GetSelect(), TaskColumns(), "sharepoint2013", true, true);
+            return new CamlQueryBuilder().BuildViewQuery("CAMLQuery", parser.GetSelect(), TaskColumns(), version, false, true);
+        }
+
+        [Fact]
+        public void WhereRulesDecideWhatTheServerFilters()
+        {
+            // LIKE: a trailing wildcard begins, wildcards on both sides contain, a leading one alone stays local.
+            Assert.Equal("<Query><Where><BeginsWith><FieldRef Name='Title'/><Value Type='text'>Wr</Value></BeginsWith></Where></Query>", Caml("SELECT * FROM Tasks WHERE Title LIKE 'Wr%'"));
+            Assert.Equal("<Query><Where><Contains><FieldRef Name='Title'/><Value Type='text'>ri</Value></Contains></Where></Query>", Caml("SELECT * FROM Tasks WHERE Title LIKE '%ri%'"));
+            Assert.Equal("", Caml("SELECT * FROM Tasks WHERE Title LIKE '%te'"));
+            // IN: on premises a chain of Eq joined by Or, online an In with Values.
+            Assert.Equal("<Query><Where><Or><Eq><FieldRef Name='ID'/><Value Type='counter'>1</Value></Eq><Eq><FieldRef Name='ID'/><Value Type='counter'>2</Value></Eq></Or></Where></Query>", Caml("SELECT * FROM Tasks WHERE ID IN (1, 2)"));
+            Assert.Equal("<Query><Where><In><FieldRef Name='ID'/><Values><Value Type='counter'>1</Value><Value Type='counter'>2</Value></Values></In></Where></Query>", Caml("SELECT * FROM Tasks WHERE ID IN (1, 2)", "sharepointonline"));
+            // AND keeps the side it can send, OR sends nothing unless both sides translate.
+            Assert.Equal("<Query><Where><Eq><FieldRef Name='Title'/><Value Type='text'>Write</Value></Eq></Where></Query>", Caml("SELECT * FROM Tasks WHERE Title = 'Write' AND Title LIKE '%te'"));
+            Assert.Equal("", Caml("SELECT * FROM Tasks WHERE Title = 'Write' OR Title LIKE '%te'"));
+            // A column the list does not have is an error, not a local filter.
+            Exception error = Assert.ThrowsAny<Exception>(() => Caml("SELECT * FROM Tasks WHERE Owner = 'me'"));
+            Assert.Equal("The Owner column is not found.", error.Message);
+        }
+
+        [Fact]
+        public void ServerFaultBecomesTheErrorWithItsDetail()
+        {
+            using (LocalSharePointServer server = new LocalSharePointServer())
+            {
+                ListItemsClient client = new ListItemsClient(new Rows(), new object());
+                client.SetSiteUrl(server.Url);
+                client.SetListName("Missing");
+                DirectoryException error = Assert.Throws<DirectoryException>(() => client.GetListItems());
+                Assert.Equal(909, error.G());
+                Assert.Equal("List does not exist. (0x82000006)", error.Message);
+            }
         }
 
         [Fact]

@@ -362,7 +362,7 @@ namespace ODataProvider
 							{
 								if (sendError.O() == 151)
 								{
-									if (this.ht().IndexOf("xml") < 0)
+									if (this.ht().IndexOf("xml") >= 0)
 									{
 										this.GN(this.Im());
 										this.ReadResponse();
@@ -393,7 +393,7 @@ namespace ODataProvider
 							{
 								if (sendError.O() == 151)
 								{
-									if (this.ht().IndexOf("xml") < 0)
+									if (this.ht().IndexOf("xml") >= 0)
 									{
 										this.GN(this.Im());
 										this.ReadResponse();
