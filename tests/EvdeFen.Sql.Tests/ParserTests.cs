@@ -171,6 +171,9 @@ namespace EvdeFen.Sql.Tests
             Assert.True(create.GetColumnDefinitions().Get(0).IsKey);
             Assert.Equal("255", create.GetColumnDefinitions().Get(1).ColumnSize);
             Assert.Equal("CREATE TABLE IF NOT EXISTS [t] ([id] int PRIMARY KEY, [name] varchar(255) NOT NULL)", create.ToString());
+            SqlStatement autoIncrement = ParseOk("CREATE TABLE t (id INT AUTO_INCREMENT PRIMARY KEY)").GetStatement();
+            Assert.Equal("CREATE TABLE `t` (`id` INT PRIMARY KEY AUTO_INCREMENT)", SqlBuilder.CreateBuilder("MySQL").Build(autoIncrement));
+            Assert.Equal("CREATE TABLE [t] ([id] INT PRIMARY KEY AUTOINCREMENT)", SqlBuilder.CreateBuilder("Sqlite").Build(autoIncrement));
             Assert.True(ParseOk("DROP TABLE IF EXISTS t").GetDrop().GetDropIfExist());
             SqlAlterTableStatement alter = ParseOk("ALTER TABLE t DROP COLUMN (a, b)").GetAlterTable();
             Assert.Equal(SqlAlterOptions.DROP_COLUMN, alter.GetAlterOption());

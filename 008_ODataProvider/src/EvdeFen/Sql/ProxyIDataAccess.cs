@@ -13,6 +13,13 @@ namespace EvdeFen.Sql
         protected IDataConnection connection;
         protected IDataAccess next;
 
+        /// <summary>The next link, under the name some links read it by.</summary>
+        protected IDataAccess _next
+        {
+            get { return next; }
+            set { next = value; }
+        }
+
         public ProxyIDataAccess(IDataConnection connection, IDataAccess next)
         {
             this.connection = connection;

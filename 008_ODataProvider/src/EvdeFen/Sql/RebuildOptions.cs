@@ -11,7 +11,7 @@ namespace EvdeFen.Sql
     {
         public static readonly RebuildOptions Default = new RebuildOptions("[{0}]", "@", true, false, true, false, false);
         public static readonly RebuildOptions SQLite = new RebuildOptions("[{0}]", "@", true, false, true, false, false);
-        public static readonly RebuildOptions MySQL = new RebuildOptions("`{0}`", "@", true, false, true, false, false);
+        public static readonly RebuildOptions MySQL = new RebuildOptions("`{0}`", "@", true, false, true, false, false) { _autoIncrement = "AUTO_INCREMENT" };
 
         private string _identifierPattern;
         private string _paraNamePattern;
@@ -20,6 +20,7 @@ namespace EvdeFen.Sql
         private bool _useOffset;
         private bool _storesUpperCaseIdentifiers;
         private bool _storesLowercaseIdentifiers;
+        private string _autoIncrement = "AUTOINCREMENT";
 
         public RebuildOptions(string identifierPattern, string paraNamePattern, bool useLimit, bool useTop, bool useOffset, bool storesUpperCaseIdentifiers, bool storesLowercaseIdentifiers)
         {
@@ -57,6 +58,12 @@ namespace EvdeFen.Sql
         public void SetIdentifierQuotePattern(string pattern)
         {
             _identifierPattern = pattern;
+        }
+
+        /// <summary>The keyword an auto-increment column is written with: AUTOINCREMENT, or AUTO_INCREMENT for MySQL.</summary>
+        public string GetAutoIncrementKeyword()
+        {
+            return _autoIncrement;
         }
 
         public string GetParaNamePattern()

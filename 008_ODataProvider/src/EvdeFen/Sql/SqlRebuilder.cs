@@ -426,7 +426,7 @@ namespace EvdeFen.Sql
             if (definition.IsKey)
                 sb.Append(" PRIMARY KEY");
             if (definition.IsAutoIncrement)
-                sb.Append(" AUTOINCREMENT");
+                sb.Append(' ').Append(_options.GetAutoIncrementKeyword());
             if (!definition.IsNullable)
                 sb.Append(" NOT NULL");
             if (definition.DefaultValue != null)
