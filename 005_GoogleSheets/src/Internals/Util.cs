@@ -184,6 +184,13 @@ namespace GoogleSheets {
 			return text.ToString();
 		}
 
+		/// <summary>The name a library function is called by: its class name without Function, Formatter or a trailing number, in lower case.</summary>
+		public static string GetFunctionName(object function) {
+			string name = function == null ? "" : function.GetType().Name;
+			foreach (string suffix in new string[] { "Function", "Formatter" }) if (name.EndsWith(suffix, StringComparison.Ordinal) && name.Length > suffix.Length) name = name.Substring(0, name.Length - suffix.Length);
+			return name.TrimEnd('0', '1', '2', '3', '4', '5', '6', '7', '8', '9').ToLowerInvariant();
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
