@@ -83,10 +83,16 @@ namespace ceo190K {
 		/// context the connection and the parsed query; returns the rows it publishes.
 		/// </summary>
 		internal IrX[] RunProcedure(IW procedure, SqlParser query) {
+			return RunProcedure(procedure, query, new IrX());
+		}
+
+		/// <summary>Runs a procedure with the given values among its inputs (after the connection properties).</summary>
+		internal IrX[] RunProcedure(IW procedure, SqlParser query, IrX values) {
 			IrX input = new IrX();
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
+			AL.OW(values, input, true);
 			IKd context = new IKd(input);
 			context.Put("connection", this);
 			context.Put("query", query);

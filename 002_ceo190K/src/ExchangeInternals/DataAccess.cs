@@ -1,0 +1,218 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>
+	/// The bottom of the data access chain (gVj.m): runs each statement by the procedure gVj.I
+	/// registers for it, on the data connection (Nb.RunProcedure). SELECT, INSERT (ADD), UPDATE and
+	/// DELETE on a table run the procedure of that name; INSERT and UPDATE on an attendee table
+	/// (Calendar_RequiredAttendees, Calendar_OptionalAttendees) run INSERTUPDATEATTENDEES; EXEC runs
+	/// the procedure registered under its name. The values of the WHERE's equalities joined by AND,
+	/// of the columns an INSERT or UPDATE sets and of the EXEC's arguments are the procedure's inputs.
+	/// A SELECT's rows come back with the table's columns (those the statement names), other
+	/// statements with the rows they affected.
+	/// </summary>
+	internal class OH : ProxyIDataAccess {
+		private const string Operations = "MELMETRO.EXCHANGEADOOPS.";
+
+		public OH(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+		private Nb Data {
+			get { return (Nb)connection; }
+		}
+
+		public override DbOption GetDbOption() { return gVj.G.Build(); }
+		public override TableInfo[] GetTables(string catalog, string schema, string table) { return connection.GetTables(catalog, schema, table); }
+		public override TableInfo[] GetViews(string catalog, string schema, string view) { return connection.GetViews(catalog, schema, view); }
+		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
+		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return connection.GetProcedures(catalog, schema, procedure); }
+		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return connection.GetProcedureParameters(catalog, schema, procedure); }
+		public override void TestConnection() { Data.RunProcedure(Procedure(Operations + "TESTCONNECTION"), null); }
+
+		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
+			SqlParser parser = query.GetQuery();
+			IrX values = new IrX();
+			if (parser.IsStoredProcedure()) {
+				SqlExecStatement exec = parser.GetExec();
+				if (exec.GetColumns() != null) {
+					foreach (SqlColumn column in exec.GetColumns()) {
+						if (!column.IsValueNull()) {
+							values.yc(column.GetColumnName().TrimStart('@'), column.EvaluateValue().GetValueAsString(""));
+						}
+					}
+				}
+				if (parameters != null) {
+					foreach (QueryParameter p in parameters) {
+						values.yc(p.GetName().TrimStart('@'), p.GetValueAsString());
+					}
+				}
+				IrX[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName())), parser, values);
+				List<ColumnInfo> columns = new List<ColumnInfo>();
+				foreach (IrX row in outputs) {
+					foreach (string output in row.nO()) {
+						if (!columns.Exists(c => ItW.I(c.GetColumnName(), output))) {
+							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+						}
+					}
+				}
+				return new ItemResultSet(columns.ToArray(), outputs, -1, Data.awu);
+			}
+
+			SqlStatement statement = parser.GetStatement();
+			string table = statement.GetTableName();
+			Equalities(statement.GetCriteria(), values);
+			if (parser.GetSelect() == null && statement.GetColumns() != null) {
+				foreach (SqlColumn column in statement.GetColumns()) {
+					if (!column.IsValueNull()) {
+						values.yc(column.GetColumnName(), column.EvaluateValue().GetValueAsString(""));
+					}
+				}
+			}
+			bool attendees = ItW.I(table, "Calendar_RequiredAttendees") || ItW.I(table, "Calendar_OptionalAttendees");
+			string name;
+			switch (parser.GetStatementType()) {
+				case StatementType.SELECT: name = "SELECT"; break;
+				case StatementType.INSERT: name = attendees ? "INSERTUPDATEATTENDEES" : "ADD"; break;
+				case StatementType.UPDATE: name = attendees ? "INSERTUPDATEATTENDEES" : "UPDATE"; break;
+				case StatementType.DELETE: name = "DELETE"; break;
+				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
+			}
+			IrX[] rows = Data.RunProcedure(Procedure(Operations + name), parser, values);
+			if (parser.GetSelect() != null) {
+				return new ItemResultSet(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)), rows, -1, Data.awu);
+			}
+			int affected = 0;
+			foreach (IrX row in rows) {
+				affected = Math.Max(affected, AL.tm(row.nX("@affectedrows"), 0));
+			}
+			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+		}
+
+		/// <summary>The key a procedure's name is registered under (the key that ends in ".NAME").</summary>
+		private static string Named(string procedure) {
+			string suffix = "." + procedure.ToUpperInvariant();
+			foreach (string key in gVj.I.Keys) {
+				if (key.EndsWith(suffix, StringComparison.Ordinal)) {
+					return key;
+				}
+			}
+			throw new bA("", XI.u("The stored procedure [{0}] does not exist.", procedure));
+		}
+
+		private static IW Procedure(string key) {
+			Type type = gVj.I.E(key);
+			if (type == null) {
+				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));
+			}
+			return (IW)Activator.CreateInstance(type);
+		}
+
+		/// <summary>The columns of the select list (all for *), in its order.</summary>
+		private static ColumnInfo[] Selected(SqlQueryStatement select, ColumnInfo[] columns) {
+			List<ColumnInfo> chosen = new List<ColumnInfo>();
+			SqlCollection<SqlColumn> list = select.GetColumns();
+			bool all = list == null || list.Size() == 0;
+			if (!all) {
+				foreach (SqlColumn c in list) {
+					all |= c is SqlWildcardColumn;
+				}
+			}
+			if (all) {
+				return columns;
+			}
+			foreach (SqlColumn c in list) {
+				foreach (ColumnInfo column in columns) {
+					if (ItW.I(column.GetColumnName(), c.GetColumnName())) {
+						chosen.Add(column);
+					}
+				}
+			}
+			return chosen.ToArray();
+		}
+
+		/// <summary>"column = value" conditions joined by AND, as inputs under the column's name.</summary>
+		private static void Equalities(SqlExpression expression, IrX values) {
+			SqlCondition condition = expression as SqlCondition;
+			if (condition != null) {
+				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
+					Equalities(condition.GetLeft(), values);
+					Equalities(condition.GetRight(), values);
+				}
+				return;
+			}
+			SqlCriteria criteria = expression as SqlCriteria;
+			if (criteria == null || criteria.GetOperator() != ComparisonType.EQUAL) {
+				return;
+			}
+			SqlGeneralColumn column = criteria.GetLeft() as SqlGeneralColumn;
+			SqlValueExpression value = criteria.GetRight() as SqlValueExpression;
+			if (column != null && value != null) {
+				values.yc(column.GetColumnName(), value.Evaluate().GetValueAsString(null));
+			}
+		}
+	}
+
+	/// <summary>The layers above the bottom of the chain hand each call on to the layer below.</summary>
+	internal class OP : ProxyIDataAccess {
+		public OP(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	}
+
+	internal class HA : ProxyIDataAccess {
+		public HA(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	}
+
+	internal class IPE : ProxyIDataAccess {
+		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	}
+
+	internal class YV : ProxyIDataAccess {
+		public YV(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	}
+
+	/// <summary>
+	/// The items a procedure published, read as a result: each column's value is the item's value
+	/// under the column's name, as the column's type; at most limit rows (-1: all).
+	/// </summary>
+	internal sealed class ItemResultSet : IResultSet {
+		private readonly ColumnInfo[] columns;
+		private readonly IrX[] rows;
+		private readonly int affected;
+		private readonly int count;
+		private int index = -1;
+
+		public ItemResultSet(ColumnInfo[] columns, IrX[] rows, int affected, int limit) {
+			this.columns = columns;
+			this.rows = rows;
+			this.affected = affected;
+			count = limit >= 0 && limit < rows.Length ? limit : rows.Length;
+		}
+
+		public bool Previous() { if (index >= 0) index--; return index >= 0; }
+		public bool Next() { if (index < count) index++; return index < count; }
+		public bool Absolute(int row) { index = row; return index >= 0 && index < count; }
+		public void Close() { index = count; }
+		public ColumnInfo[] GetMetadata() { return columns; }
+		public int GetColumnCount() { return columns.Length; }
+		public int GetRowsAffected() { return affected; }
+		public void AddNextPageWatcher(INextPageWatcher watcher) { }
+		public object GetValue(int colIndex) { return GetValue(colIndex, columns[colIndex].GetDataType()); }
+
+		public object GetValue(int colIndex, int dataType) {
+			IrX row = rows[index];
+			string name = columns[colIndex].GetColumnName();
+			if (!row.Has(name) || (row.nX(name).Length == 0 && dataType != ColumnInfo.DATA_TYPE_VARCHAR)) {
+				return null;
+			}
+			string text = row.nX(name);
+			switch (dataType) {
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.tH(text, false);
+				case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
+				case ColumnInfo.DATA_TYPE_DATE:
+				case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
+				default: return text;
+			}
+		}
+	}
+}
