@@ -41,6 +41,9 @@ namespace GoogleSheets {
 		}
 
 		public int B() { return Count; }
+
+		/// <summary>The keys, one at a time.</summary>
+		public JsonEnumerator n() { return new JsonEnumerator(Keys); }
 	}
 
 	/// <summary>
@@ -80,8 +83,27 @@ namespace GoogleSheets {
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>
 	public class JsonObjectMap : Hashtable {
+		public JsonObjectMap() { }
+		public JsonObjectMap(int capacity) : base(capacity) { }
 		public void p(object key, object value) { this[key] = value; }
 		public object O(object key) { return this[key]; }
 		public int A() { return Count; }
+
+		/// <summary>The keys, one at a time.</summary>
+		public JsonEnumerator F() { return new JsonEnumerator(Keys); }
+	}
+
+	/// <summary>Walks the keys of a map as they were when it began: HS tells whether one is left, HQ gives it.</summary>
+	public sealed class JsonEnumerator {
+		private readonly object[] keys;
+		private int index;
+
+		public JsonEnumerator(ICollection keys) {
+			this.keys = new object[keys.Count];
+			keys.CopyTo(this.keys, 0);
+		}
+
+		public bool HS() { return index < keys.Length; }
+		public object HQ() { return keys[index++]; }
 	}
 }
