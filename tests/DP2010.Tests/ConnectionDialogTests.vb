@@ -16,6 +16,7 @@ Public Class ConnectionDialogTests
     Public Sub New(AddIn As StartedAddIn)
         _AddIn = AddIn
         _ProductCapabilities_ShowMessageBox = False
+        _ProductCapabilities_ShowFormTips = False
         _Pres = _AddIn.App.Presentations.Add()
     End Sub
 
@@ -98,6 +99,26 @@ Public Class ConnectionDialogTests
     Public Sub AnOutlookConnectionWithoutAFolderIsRefused()
         Dim d As New MicrosoftOutlook With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftOutlook, DataServer.enumConnectionLevel.Connection)}
         Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+    End Sub
+
+    <Fact>
+    Public Sub TheDataShapeDialogsRefuseOKWithoutAConnectionAndColumn()
+        Dim Textbox As New ShapeTextbox With {.DataConnections = New List(Of DataServer.DataConnection)}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(Textbox, Textbox.OK_Button))
+        Dim Audio As New ShapeAudio With {.DataConnections = New List(Of DataServer.DataConnection) From {NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Query)}}
+        Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(Audio, Audio.OK_Button))
+    End Sub
+
+    <Fact>
+    Public Sub TheFileShapeDialogsHandBackHowTheFileNameIsCompleted()
+        Dim d As New ShapeVideo With {.VideoColumnContains = Design.Video.enumVideoColumnContains.FilenameOnly, .VideoColumnContainsFolder = "videos", .VideoColumnContainsExtension = "mp4"}
+        d.Loaded()
+        Assert.Equal(Design.Video.enumVideoColumnContains.FilenameOnly, d.VideoColumnContains)
+        Assert.True(d.TextBoxFolder.Enabled)
+        Assert.True(d.TextBoxExtension.Enabled)
+        d.VideoColumnContains = Design.Video.enumVideoColumnContains.FolderFilenameExtension
+        Assert.False(d.TextBoxFolder.Enabled)
+        Assert.Equal("videos", d.VideoColumnContainsFolder)
     End Sub
 
 End Class

@@ -15,6 +15,7 @@ Public Class DialogTests
     Public Sub New(AddIn As StartedAddIn)
         _AddIn = AddIn
         _ProductCapabilities_ShowMessageBox = False
+        _ProductCapabilities_ShowFormTips = False
     End Sub
 
     ''' <summary>
@@ -157,6 +158,22 @@ Public Class DialogTests
             MySettings.Default.ShowTipSlideScrolling = Saved(1)
             MySettings.Default.WriteToLogfile = Saved(2)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheClockRefusesAnEmptyCustomFormatAndHandsBackTheCodeTheRuntimeReads()
+        Dim d As New ShapeClock With {.FormatCode = "", .CustomFormat = ""}
+        Assert.Equal(DialogResult.Cancel, ClickOK(d, d.OK_Button))
+
+        d = New ShapeClock With {.FormatCode = "", .CustomFormat = "HH:mm"}
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal("", d.FormatCode)
+        Assert.Equal("HH:mm", d.CustomFormat)
+
+        d = New ShapeClock With {.FormatCode = "04"}
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal("04", d.FormatCode)
+        Assert.Equal("T", New Design.Formatting.DateTimeFormats().Formats(d.FormatCode))
     End Sub
 
 End Class
