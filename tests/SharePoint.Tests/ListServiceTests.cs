@@ -14,11 +14,12 @@ namespace SharePoint.Tests
         private sealed class Lists : ListCallback
         {
             public readonly List<string[]> Rows = new List<string[]>();
+            public readonly List<string[]> Fields = new List<string[]>();
             public void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
             {
                 Rows.Add(new[] { id, serverTemplate.ToString(), baseType.ToString(), title, description, created, modified, itemCount.ToString(), defaultViewUrl });
             }
-            public void xM(string type, string name, string displayName, bool required, string columnName) { }
+            public void xM(string type, string name, string displayName, bool required, string columnName) { Fields.Add(new[] { type, name, displayName, required.ToString(), columnName }); }
             public void xM(string name, string displayName, string type, string description) { }
             public void ID(string title, string url) { }
             public void Iv(int code, string message) { }
@@ -45,6 +46,27 @@ namespace SharePoint.Tests
                 Assert.Equal(2, lists.Rows.Count);
                 Assert.Equal(new[] { "{00000001-0000-0000-0000-000000000000}", "100", "0", "Tasks", "The Tasks list", "20240101 10:00:00", "20240102 11:00:00", "1", "/sites/test/Lists/Tasks/AllItems.aspx" }, lists.Rows[0]);
                 Assert.Equal("Contacts & Partners", lists.Rows[1][3]);
+            }
+        }
+    
+        [Fact]
+        public void GetListReadsTheColumnsOfAList()
+        {
+            using (LocalSharePointServer server = new LocalSharePointServer())
+            {
+                server.Lists["Tasks"] = new List<Dictionary<string, string>> { new Dictionary<string, string> { { "ID", "1" } } };
+                server.Fields["Tasks"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "Title" }, { "DisplayName", "Title" }, { "Type", "Text" }, { "Required", "TRUE" }, { "ColName", "nvarchar1" } },
+                    new Dictionary<string, string> { { "Name", "Due_x0020_Date" }, { "DisplayName", "Due Date" }, { "Type", "DateTime" }, { "ColName", "datetime1" }, { "Default", "[today]" } } };
+                Lists lists = new Lists();
+                ListService client = new ListService(lists, new object());
+                client.SetSiteUrl(server.Url);
+
+                client.SetMethodName("Tasks");
+
+                Assert.Contains("<listName>Tasks</listName>", Assert.Single(server.Requests).Body);
+                Assert.Equal(new[] { "Text", "Title", "Title", "True", "nvarchar1" }, lists.Fields[0]);
+                Assert.Equal(new[] { "DateTime", "Due_x0020_Date", "Due Date", "False", "datetime1" }, lists.Fields[1]);
             }
         }
     }

@@ -29,6 +29,8 @@ namespace SharePoint.Tests
         private readonly Thread thread;
         public readonly List<Request> Requests = new List<Request>();
         public readonly Dictionary<string, List<Dictionary<string, string>>> Lists = new Dictionary<string, List<Dictionary<string, string>>>();
+        /// <summary>The fields of a list: XML attributes of its Field elements (Name, DisplayName, Type, Required, ...), and Default as its child.</summary>
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Fields = new Dictionary<string, List<Dictionary<string, string>>>();
         public readonly string Url;
 
         public LocalSharePointServer()
@@ -68,6 +70,7 @@ namespace SharePoint.Tests
             int status = 200;
             if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
+            else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
             else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
             byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
@@ -89,6 +92,26 @@ namespace SharePoint.Tests
                     + "\" Description=\"The " + Esc(list.Key) + " list\" ServerTemplate=\"100\" BaseType=\"0\" Created=\"20240101 10:00:00\" Modified=\"20240102 11:00:00\" ItemCount=\"" + list.Value.Count + "\" Hidden=\"False\" />");
             }
             return xml.Append("</Lists>").ToString();
+        }
+
+        private string List(string listName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> rows;
+            if (!Lists.TryGetValue(listName, out rows)) { status = 500; return Fault("List does not exist."); }
+            StringBuilder xml = new StringBuilder("<List Title=\"" + Esc(listName) + "\" ItemCount=\"" + rows.Count + "\"><Fields>");
+            List<Dictionary<string, string>> fields;
+            if (Fields.TryGetValue(listName, out fields))
+            {
+                foreach (Dictionary<string, string> field in fields)
+                {
+                    xml.Append("<Field");
+                    foreach (KeyValuePair<string, string> attribute in field) if (attribute.Key != "Default") xml.Append(" " + attribute.Key + "=\"" + Esc(attribute.Value) + "\"");
+                    string value;
+                    xml.Append(field.TryGetValue("Default", out value) ? "><Default>" + Esc(value) + "</Default></Field>" : " />");
+                }
+            }
+            return xml.Append("</Fields></List>").ToString();
         }
 
         private string ListItems(string listName, string query, out int status)

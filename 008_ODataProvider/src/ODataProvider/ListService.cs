@@ -106,7 +106,7 @@ namespace ODataProvider {
                 path.K("/Default");
                 if (((SoapClientMessage)this).HasNode(path.l())) {
                     ((SoapClientMessage)this).SelectNode(path.l());
-                    field.SetOwner(base.GetCurrentNodeName());
+                    field.SetOwner(((SoapClientMessage)this).GetCurrentNodeName());
                 }
                 this.fields.Add(field);
                 this.ForwardListField(field.Title(), field.Label(), field.Key(), field.IsVisible(), field.Name());

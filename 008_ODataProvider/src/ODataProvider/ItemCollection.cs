@@ -1,0 +1,27 @@
+using System.Collections.Generic;
+
+namespace ODataProvider
+{
+	/// <summary>The growable list the part's readers and builders keep (indexes, names, entries).</summary>
+	internal class ItemCollection<T> : List<T>
+	{
+		public ItemCollection() { }
+
+		public ItemCollection(IEnumerable<T> items) : base(items) { }
+
+		/// <summary>The number of entries.</summary>
+		public int r() { return this.Count; }
+
+		/// <summary>The entry at the index.</summary>
+		public T K(int index) { return this[index]; }
+
+		/// <summary>The entry at the index.</summary>
+		public T Get(int index) { return this[index]; }
+
+		/// <summary>Removes the entry at the index.</summary>
+		public void q(int index) { this.RemoveAt(index); }
+
+		/// <summary>The last entry, or the default when empty.</summary>
+		public T s() { return this.Count == 0 ? default(T) : this[this.Count - 1]; }
+	}
+}
