@@ -69,5 +69,28 @@ namespace SharePoint.Tests
                 Assert.Equal(new[] { "DateTime", "Due_x0020_Date", "Due Date", "False", "datetime1" }, lists.Fields[1]);
             }
         }
+    
+        [Fact]
+        public void TheUserAndPasswordReachTheServer()
+        {
+            using (LocalSharePointServer server = new LocalSharePointServer())
+            {
+                server.BasicCredentials = "ann:p@ss";
+                server.Lists["Tasks"] = new List<Dictionary<string, string>>();
+                Lists lists = new Lists();
+                ListService client = new ListService(lists, new object());
+                client.SetSiteUrl(server.Url);
+                client.SetState(0);
+                SharePointSoapClient settings = client;
+                settings.SetMethodName("ann");
+                settings.SetMethodNamespace("wrong");
+                DirectoryException denied = Assert.Throws<DirectoryException>(() => client.SendMessage());
+                Assert.Equal(151, denied.G());
+
+                settings.SetMethodNamespace("p@ss");
+                client.SendMessage();
+                Assert.Equal("Tasks", Assert.Single(lists.Rows)[3]);
+            }
+        }
     }
 }

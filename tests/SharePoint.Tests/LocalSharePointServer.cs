@@ -33,6 +33,9 @@ namespace SharePoint.Tests
         public readonly Dictionary<string, List<Dictionary<string, string>>> Fields = new Dictionary<string, List<Dictionary<string, string>>>();
         public readonly string Url;
 
+        /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
+        public string BasicCredentials;
+
         public LocalSharePointServer()
         {
             TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
@@ -64,6 +67,20 @@ namespace SharePoint.Tests
             using (StreamReader reader = new StreamReader(context.Request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
             Request request = new Request { Path = context.Request.Url.AbsolutePath, SoapAction = context.Request.Headers["SOAPAction"], Body = body };
             lock (Requests) Requests.Add(request);
+            if (BasicCredentials != null)
+            {
+                string expected = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(BasicCredentials));
+                if (context.Request.Headers["Authorization"] != expected)
+                {
+                    context.Response.StatusCode = 401;
+                    context.Response.AddHeader("WWW-Authenticate", "Basic realm=\"test\"");
+                    context.Response.ContentType = "text/html";
+                    byte[] denied = Encoding.UTF8.GetBytes("<html><body>401 UNAUTHORIZED</body></html>");
+                    context.Response.OutputStream.Write(denied, 0, denied.Length);
+                    context.Response.Close();
+                    return;
+                }
+            }
             string action = (request.SoapAction ?? "").Trim('"');
             string method = action.Substring(action.LastIndexOf('/') + 1);
             string result;
