@@ -49,6 +49,20 @@ namespace ODataProvider
 		/// <summary>Adds an item.</summary>
 		public void Add(T item) { this.g.Add(item); }
 
+		/// <summary>Adds the items.</summary>
+		public void m(T[] items) { if (items != null) this.g.AddRange(items); }
+
+		/// <summary>Keeps only the items every restriction lets through.</summary>
+		public void s(ValueList<Restriction> restrictions)
+		{
+			foreach (Restriction restriction in restrictions)
+			{
+				T[] kept = this.Filter(restriction.w, restriction.Value, restriction.Property);
+				this.g.Clear();
+				this.g.AddRange(kept);
+			}
+		}
+
 		/// <summary>Sorts the items.</summary>
 		public void Sort() { this.g.Sort(this.Compare); }
 
