@@ -21,7 +21,8 @@ Public Class MicrosoftYammer
             _id = value.ID
             ' Without settings of this type only the id is taken.
             If value.MicrosoftYammer IsNot Nothing Then
-                AccessToken = value.MicrosoftYammer.AccessToken
+                ' An empty stored value keeps what the caller filled in before.
+                If value.MicrosoftYammer.AccessToken & "" <> "" Then AccessToken = value.MicrosoftYammer.AccessToken
             End If
         End Set
     End Property
