@@ -176,4 +176,44 @@ Public Class DialogTests
         Assert.Equal("T", New Design.Formatting.DateTimeFormats().Formats(d.FormatCode))
     End Sub
 
+    <Fact>
+    Public Sub AQueryDialogsAdvancedOptionsAreTheProvidersOwnAndChangeOnlyOnOK()
+        Dim Pres As PowerPoint.Presentation = _AddIn.App.Presentations.Add()
+        Dim Provider As New DataProvider.TextFile(Pres, False, Nothing, "")
+        Provider.SortData = True
+        Provider.SortColumn1 = "Amount"
+        Provider.SortAD1 = "D"
+        Provider.FilterData = True
+        Provider.FilterString = "Amount > 3"
+        Provider.RowSelectionStartPosition = 2
+
+        ' Answers the options dialog once it is up: unchanged with Cancel, then a new filter with OK.
+        Dim Answer As DialogResult
+        Dim Clicker As New Timer With {.Interval = 50}
+        AddHandler Clicker.Tick, Sub()
+                                     Dim d As ConnectionOptions = Application.OpenForms.OfType(Of ConnectionOptions).FirstOrDefault
+                                     If d Is Nothing Then Exit Sub
+                                     Assert.Equal("Amount", d.SortColumn1)
+                                     Assert.Equal("D", d.SortAD1)
+                                     d.FilterText = "Amount > 5"
+                                     If Answer = DialogResult.OK Then d.OK_Button.PerformClick() Else d.Cancel_Button.PerformClick()
+                                 End Sub
+        Clicker.Start()
+        Try
+            Answer = DialogResult.Cancel
+            Assert.False(ConnectionOptions.EditProviderOptions(Provider, New List(Of String) From {"Region", "Amount"}))
+            Assert.Equal("Amount > 3", Provider.FilterString)
+
+            Answer = DialogResult.OK
+            Assert.True(ConnectionOptions.EditProviderOptions(Provider, New List(Of String) From {"Region", "Amount"}))
+            Assert.Equal("Amount > 5", Provider.FilterString)
+            Assert.Equal("Amount", Provider.SortColumn1)
+            Assert.Equal("D", Provider.SortAD1)
+            Assert.Equal(2.0, Provider.RowSelectionStartPosition)
+        Finally
+            Clicker.Stop()
+            Pres.Close()
+        End Try
+    End Sub
+
 End Class
