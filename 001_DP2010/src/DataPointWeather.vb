@@ -149,6 +149,8 @@ Public Class DataPointWeather
 
     Private Sub DataPointWeather_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Me.Icon = My.Resources.ProductIcon
+        If ComboBoxCelciusOrFahrenheit.SelectedIndex < 0 Then ComboBoxCelciusOrFahrenheit.SelectedIndex = 0
+        If ComboBoxImperialOrMetric.SelectedIndex < 0 Then ComboBoxImperialOrMetric.SelectedIndex = 0
     End Sub
 
 End Class

@@ -160,6 +160,7 @@ Public Class MicrosoftOutlook
 
     Private Sub MicrosoftOutlook_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Me.Icon = My.Resources.ProductIcon
+        If ComboBoxItemType.SelectedIndex < 0 Then ComboBoxItemType.SelectedIndex = 0
     End Sub
 
 End Class

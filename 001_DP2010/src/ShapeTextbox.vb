@@ -488,6 +488,7 @@ Public Class ShapeTextbox
     End Function
 
     Private Sub ShapeTextbox_Voices(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        If ComboBoxTickerDirection.SelectedIndex < 0 Then ComboBoxTickerDirection.SelectedIndex = 0
         ' Without speech on this machine the voice is typed in.
         Try
             ComboBoxVoiceName.Items.AddRange(InstalledVoices().ToArray)
