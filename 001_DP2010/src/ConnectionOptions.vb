@@ -436,8 +436,9 @@ Public Class ConnectionOptions
                 Dim View As New DataView(_DataTable)
                 View.RowFilter = FilterText
             Catch ex As Exception
-                ' Presentation variables are filled in at refresh; a filter using them is not tried.
-                If Not FilterText.Contains("[") Then Message = "The filter is not valid. " & ex.Message
+                ' Presentation variables (names between backticks) are filled in at refresh; a filter
+                ' using them is not tried here.
+                If Not FilterText.Contains("`") Then Message = "The filter is not valid. " & ex.Message
             End Try
         End If
         Return Message = ""
