@@ -13,14 +13,14 @@ namespace Exchange.Tests {
 		private const string Envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body>{0}</s:Body></s:Envelope>";
 		private const string Messages = " xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"";
 
-		private static string FindItem() {
+		internal static string FindItem() {
 			return string.Format(Envelope, "<m:FindItemResponse" + Messages + "><m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode>" +
 				"<m:RootFolder TotalItemsInView=\"1\" IncludesLastItemInRange=\"true\" IndexedPagingOffset=\"1\"><t:Items>" +
 				"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>" +
 				"</t:Items></m:RootFolder></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse>");
 		}
 
-		private static string GetItem() {
+		internal static string GetItem() {
 			return string.Format(Envelope, "<m:GetItemResponse" + Messages + "><m:ResponseMessages><m:GetItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode><m:Items>" +
 				"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:Body BodyType=\"Text\">Go live</t:Body>" +
 				"<t:Start>2024-03-01T09:00:00Z</t:Start><t:End>2024-03-01T10:00:00Z</t:End><t:Location>Room 1</t:Location>" +

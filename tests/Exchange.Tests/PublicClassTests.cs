@@ -1,0 +1,98 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.ComponentModel;
+using System.Data;
+using System.Data.CData.Exchange;
+using ceo190K;
+using EvdeFen.Sql;
+using Xunit;
+
+namespace Exchange.Tests {
+	/// <summary>
+	/// The public classes the add-in reads Exchange through. No licence validator is to be had, so
+	/// the public connection refuses to open; the jobs run behind that check on the data connection,
+	/// the data-access chain (gVj.m) and the public data reader.
+	/// </summary>
+	public class PublicClassTests {
+		[Fact]
+		public void TheConnectionRefusesToOpenWithoutAValidLicence() {
+			using (LocalEws ews = new LocalEws(request => "")) {
+				Assert.Contains("license", Assert.ThrowsAny<Exception>(() => new ExchangeConnection("Server=" + ews.Url + ";Auth Scheme=NONE", "SOME-KEY")).Message);
+				using (ExchangeConnection connection = new ExchangeConnection("Server=" + ews.Url + ";Auth Scheme=NONE;Platform=Exchange2013")) {
+					connection.RuntimeLicense = "YOUR_RUNTIME_LICENSE";
+					Assert.Contains("license", Assert.ThrowsAny<Exception>(() => connection.Open()).Message);
+					Assert.NotEqual(ConnectionState.Open, connection.State);
+					Assert.Equal("", ews.LastRequest);
+				}
+			}
+		}
+
+		/// <summary>Runs a statement the way the command does: through the engine statement on the connection's chain.</summary>
+		internal static IResultSet Execute(string url, string sql) {
+			Nb data = new Nb();
+			data.SetConnectionProperty("server", url);
+			data.SetConnectionProperty("authscheme", "NONE");
+			data.SetConnectionProperty("platform", "Exchange2013");
+			data.SetConnectionProperty("pagesize", "1000"); // the connection's default (PageSize)
+			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			connection.Open();
+			Statement statement = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql);
+			return statement.ExecuteResultSet(new QueryParameterCollection());
+		}
+
+		/// <summary>The reader the command returns for a statement (ExchangeCommand.ExecuteReader).</summary>
+		internal static ExchangeDataReader Reader(string url, string sql) {
+			ExchangeDataReader reader = new ExchangeDataReader(Execute(url, sql), "Calendar", 0);
+			reader.DefineCoumnDictionary();
+			return reader;
+		}
+
+		[Fact]
+		public void ASelectOnCalendarFillsATableWithTheColumnsTheAddInReads() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return request.Contains("<m:FindItem") ? SelectTests.FindItem() : SelectTests.GetItem();
+			})) {
+				DataTable table = new DataTable();
+				table.Load(Reader(ews.Url, "select * from [Calendar] WHERE Subject = 'Launch'"));
+
+				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" /><t:FieldURIOrConstant><t:Constant Value=\"Launch\" />", requests[0]);
+				Assert.Contains("<m:GetItem>", requests[1]);
+				DataRow row = Assert.Single(table.Rows.Cast<DataRow>());
+				Assert.Equal("AAA2", row["ItemId"]);
+				Assert.Equal("Launch", row["Subject"]);
+				Assert.Equal(new DateTime(2024, 3, 1, 9, 0, 0), row["Start"]);
+				Assert.Equal(true, row["IsMeeting"]);
+				Assert.Equal("WeeklyRecurrence", row["Recurrence_Type"]);
+				Assert.Contains("<t:DeletedOccurrence>", (string)row["DeletedOccurrences_Aggregate"]);
+			}
+		}
+	
+		/// <summary>
+		/// The chain picks the procedure by statement and table, and hands it the WHERE's ItemId and
+		/// the values the statement sets: UPDATE on Calendar sends UpdateItem for that item, INSERT
+		/// on an attendee table writes the item's attendee list; each reports one row affected.
+		/// </summary>
+		[Fact]
+		public void UpdatesAndAttendeeInsertsRunTheirProcedureWithTheStatementsValues() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				if (request.Contains("<m:GetItem")) {
+					return SelectTests.GetItem();
+				}
+				return "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><m:UpdateItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"><m:ResponseMessages><m:UpdateItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode><m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items></m:UpdateItemResponseMessage></m:ResponseMessages></m:UpdateItemResponse></s:Body></s:Envelope>";
+			})) {
+				Assert.Equal(1, Execute(ews.Url, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'").GetRowsAffected());
+				Assert.Contains("<t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/>", requests[requests.Count - 1]);
+				Assert.Contains("<t:Subject>Moved</t:Subject>", requests[requests.Count - 1]);
+
+				Assert.Equal(1, Execute(ews.Url, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')").GetRowsAffected());
+				Assert.Contains("<t:FieldURI FieldURI=\"calendar:RequiredAttendees\" />", requests[requests.Count - 1]);
+				Assert.Contains("<t:EmailAddress>bob@example.test</t:EmailAddress>", requests[requests.Count - 1]);
+			}
+		}
+	}
+}
