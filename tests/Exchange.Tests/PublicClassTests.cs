@@ -28,6 +28,23 @@ namespace Exchange.Tests {
 			}
 		}
 
+		/// <summary>
+		/// The add-in's connection string (DataProvider/MicrosoftExchange.vb) reaches the data
+		/// connection under the names the procedures read, with the connection's defaults.
+		/// </summary>
+		[Fact]
+		public void TheAddInsConnectionStringGivesTheSettingsTheProceduresRead() {
+			using (ExchangeConnection connection = new ExchangeConnection("server=http://127.0.0.1:9/EWS/Exchange.asmx;user=ann;Password=secret;;platform=Exchange2013;auth scheme=NONE;")) {
+				connection.Initialize();
+				Assert.Equal("http://127.0.0.1:9/EWS/Exchange.asmx", connection.w.GetConnectionProperty("server"));
+				Assert.Equal("ann", connection.w.GetConnectionProperty("user"));
+				Assert.Equal("Exchange2013", connection.w.GetConnectionProperty("platform"));
+				Assert.Equal("NONE", connection.w.GetConnectionProperty("authscheme"));
+				Assert.Equal("1000", connection.w.GetConnectionProperty("pagesize"));
+			}
+			Assert.ThrowsAny<ArgumentException>(() => new ExchangeConnectionStringBuilder("NoSuchSetting=1"));
+		}
+
 		/// <summary>Runs a statement the way the command does: through the engine statement on the connection's chain.</summary>
 		internal static IResultSet Execute(string url, string sql) {
 			Nb data = new Nb();
