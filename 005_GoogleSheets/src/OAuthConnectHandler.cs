@@ -11,7 +11,7 @@ namespace GoogleSheets
 		/// </summary>
 		/// <param name="a"/>
 		/// <exception cref="ApiException"/>
-		public void Authenticate(IRequestContext a)
+		public void Execute(IRequestContext a)
 		{
 			// The token set is built fresh from the request on every call, so settings from an
 			// earlier sign-in never carry over.
@@ -48,7 +48,7 @@ namespace GoogleSheets
 				// ApiException is rethrown unchanged.
 				if (oException.s().Equals("Timeout. Please try again."))
 				{
-					throw ErrorCatalog.CreateError("500", "Request timed out. Either there is a server issue, or you've entered wrong credentials or wrong callback url.");
+					throw ErrorMessages.CreateException("500", "Request timed out. Either there is a server issue, or you've entered wrong credentials or wrong callback url.");
 				}
 
 				throw oException;

@@ -13,7 +13,7 @@ namespace GoogleSheets
 		/// Returns auth URL to the user.
 		/// </summary>
 		/// <param name="c"></param>
-		public void GetAuthorizationUrl(IRequestContext c)
+		public void Execute(IRequestContext c)
 		{
 			// The authorization URL is built from the same scope and options handling as sign-in,
 			// so both steps send matching settings.

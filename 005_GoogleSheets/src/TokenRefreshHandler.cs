@@ -11,7 +11,7 @@ namespace GoogleSheets
             return null;
         }
 
-        public void Refresh(IRequestContext a)
+        public void Execute(IRequestContext a)
         {
             var tokenset = IOAuthSettings.ah(a);
             // Set before ApplyOptions, so a subclass can still change it.

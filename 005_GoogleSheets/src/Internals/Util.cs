@@ -233,5 +233,6 @@ namespace GoogleSheets {
 		public ApiException(string code, string format, params object[] args) : base(string.Format(CultureInfo.InvariantCulture, format, args)) { this.code = code; }
 
 		public string GetCode() { return code; }
+		public string s() { return Message; }
 	}
 }
