@@ -50,11 +50,14 @@ namespace ceo190K {
 			}
 			o();
 			w.Open();
+			// The engine connection the commands' statements run on is open with it.
+			GetConnection().Open();
 		}
 
 		public override void Close() {
 			if (w != null) {
 				w.Close();
+				GetConnection().Close();
 			}
 		}
 
