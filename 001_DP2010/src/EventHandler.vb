@@ -253,12 +253,17 @@ Partial Friend Module EventHandler
         If Not Done Then NotAvailable("-C")
     End Sub
 
+    ''' <summary>
+    ''' The Settings dialog saves the add-in's settings itself on OK.
+    ''' </summary>
     Public Sub ButtonDPSettings()
-        NotAvailable("Settings")
+        Dim f As New Settings
+        f.ShowDialog()
     End Sub
 
     Public Sub ButtonMiscAbout()
-        NotAvailable("About")
+        Dim f As New About
+        f.ShowDialog()
     End Sub
 
     ''' <summary>
