@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports Xunit
 Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
@@ -119,6 +120,46 @@ Public Class ConnectionDialogTests
         d.VideoColumnContains = Design.Video.enumVideoColumnContains.FolderFilenameExtension
         Assert.False(d.TextBoxFolder.Enabled)
         Assert.Equal("videos", d.VideoColumnContainsFolder)
+    End Sub
+
+    ''' <summary>
+    ''' The connection list's Add connection on the XML type opens the XML dialog, and its OK puts the
+    ''' connection into the list the caller reads back.
+    ''' </summary>
+    <Fact>
+    Public Sub AddingAnXMLConnectionInTheListOpensItsDialog()
+        Dim File As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.list.xml")
+        IO.File.WriteAllText(File, "<Sales><Row><Region>North</Region></Row></Sales>")
+        Dim f As New Connections
+        f.DataConnections = New List(Of DataServer.DataConnection)
+        Dim Started As Boolean = False, Answered As Boolean = False
+        Dim Clicker As New Timer With {.Interval = 100}
+        AddHandler Clicker.Tick, Sub()
+                                     Dim x As XMLConnection = Application.OpenForms.OfType(Of XMLConnection).FirstOrDefault
+                                     If x IsNot Nothing Then
+                                         x.Filename = File
+                                         x.OK_Button.PerformClick()
+                                         Answered = True
+                                     ElseIf Not Started AndAlso f.Visible Then
+                                         Started = True
+                                         f.TreeViewConnections.SelectedNode = CType(GetType(Connections).GetField("tnXML", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), TreeNode)
+                                         ' Posted, so that this tick returns before the dialog's own loop runs.
+                                         f.BeginInvoke(New MethodInvoker(Sub() GetType(Connections).GetMethod("AddConnection", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing)))
+                                     ElseIf Answered AndAlso f.Visible AndAlso Application.OpenForms.Count = 1 Then
+                                         f.OK_Button.PerformClick()
+                                     End If
+                                 End Sub
+        Clicker.Start()
+        Try
+            f.ShowDialog()
+        Finally
+            Clicker.Stop()
+        End Try
+        Assert.True(Answered)
+        Dim List As List(Of DataServer.DataConnection) = f.DataConnections
+        Assert.Equal(1, List.Count)
+        Assert.Equal(DataServer.enumConnectionTypes.XMLFile, List(0).Type)
+        Assert.Equal(File, List(0).XMLFile.Filename)
     End Sub
 
 End Class
