@@ -56,6 +56,11 @@ namespace ODataProvider
 			this.code = code ?? "";
 		}
 
+		public CompileException(string code, string message, Exception cause) : base(message, cause)
+		{
+			this.code = code ?? "";
+		}
+
 		/// <summary>The code.</summary>
 		public string G() { return this.code; }
 

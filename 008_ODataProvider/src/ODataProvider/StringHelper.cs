@@ -64,6 +64,128 @@ namespace ODataProvider
 
 		/// <summary>The message of the exception.</summary>
 		public static string WL(Exception error) { return error == null ? "" : error.Message; }
+
+		/// <summary>The key a connection setting is kept under: the name in lower case ("" for null).</summary>
+		public static string Gs(string name) { return GO(name); }
+
+		/// <summary>Whether two texts are equal, case ignored.</summary>
+		public static bool sr(string first, string second) { return sN(first, second); }
+
+		/// <summary>The upper-case form of an identifier (null stays null).</summary>
+		public static string GT(string text) { return text == null ? null : text.ToUpperInvariant(); }
+
+		/// <summary>The scheme of a location ("file" of "file://c:/data", "http" of a URL), lower case; "" when it has none.</summary>
+		public static string Wm(string location)
+		{
+			if (location == null) return "";
+			int end = location.IndexOf("://", StringComparison.Ordinal);
+			return end <= 0 ? "" : location.Substring(0, end).ToLowerInvariant();
+		}
+
+		/// <summary>The local path of a file:// location.</summary>
+		public static string W(string location)
+		{
+			Uri uri;
+			if (Uri.TryCreate(location, UriKind.Absolute, out uri) && uri.IsFile) return uri.LocalPath;
+			return location.Substring(location.IndexOf("://", StringComparison.Ordinal) + 3);
+		}
+
+		/// <summary>The location with its environment variables (%APPDATA%) expanded.</summary>
+		public static string EG(string location) { return location == null ? null : Environment.ExpandEnvironmentVariables(location); }
+
+		/// <summary>Whether a file or folder stands at the path.</summary>
+		public static bool j(string path) { return !GD(path) && (System.IO.Directory.Exists(path) || System.IO.File.Exists(path)); }
+
+		/// <summary>Creates the folder (and the folders above it).</summary>
+		public static void u(string path) { System.IO.Directory.CreateDirectory(path); }
+
+		/// <summary>The path of a location without a closing separator.</summary>
+		public static string Gb(string path) { return path == null ? null : path.TrimEnd('/', '\\'); }
+
+		/// <summary>Whether the path is absolute.</summary>
+		public static bool Gx(string path) { return !GD(path) && System.IO.Path.IsPathRooted(path); }
+
+		/// <summary>The path of a file within a folder.</summary>
+		public static string N(string folder, string file) { return GD(folder) ? file : System.IO.Path.Combine(folder, file); }
+
+		/// <summary>The text of a file.</summary>
+		public static string s(string path) { return System.IO.File.ReadAllText(path); }
+
+		/// <summary>Whether the text ends with the suffix.</summary>
+		public static bool z(string text, string suffix, bool ignoreCase)
+		{
+			return text != null && suffix != null && text.EndsWith(suffix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+		}
+
+		/// <summary>The position of a text in a list, case ignored; -1 when it is not there.</summary>
+		public static int sM(string[] list, string text)
+		{
+			if (list != null) for (int index = 0; index < list.Length; index++) if (sN(list[index], text)) return index;
+			return -1;
+		}
+
+		/// <summary>Whether a list holds the text, case ignored.</summary>
+		public static bool sc(string[] list, string text) { return sM(list, text) > -1; }
+
+		/// <summary>The number as text.</summary>
+		public static string Gj(int value) { return value.ToString(System.Globalization.CultureInfo.InvariantCulture); }
+
+		/// <summary>Replaces each match of the pattern.</summary>
+		public static string jn(string text, string pattern, string replacement) { return System.Text.RegularExpressions.Regex.Replace(text, pattern, replacement); }
+
+		/// <summary>Joins the items with the separator, leaving out empty ones when skipEmpty is set.</summary>
+		public static string jR(string separator, string[] items, bool skipEmpty)
+		{
+			System.Collections.Generic.List<string> kept = new System.Collections.Generic.List<string>();
+			foreach (string item in items) if (!skipEmpty || !GD(item)) kept.Add(item);
+			return string.Join(separator, kept.ToArray());
+		}
+
+		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
+		public static string[] i(string text, bool trim, char separator, bool skipEmpty, bool unused)
+		{
+			return b(text, trim, separator.ToString(), skipEmpty);
+		}
+
+		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
+		public static string[] b(string text, bool trim, string separator, bool skipEmpty)
+		{
+			System.Collections.Generic.List<string> parts = new System.Collections.Generic.List<string>();
+			if (text != null)
+				foreach (string part in text.Split(new string[] { separator }, StringSplitOptions.None))
+				{
+					string item = trim ? part.Trim() : part;
+					if (!skipEmpty || item.Length > 0) parts.Add(item);
+				}
+			return parts.ToArray();
+		}
+
+		/// <summary>The value of a secret setting hidden ("********"); other settings unchanged.</summary>
+		public static string jS(string name, string value, string[] secretNames)
+		{
+			if (sN(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
+			return value;
+		}
+
+		/// <summary>A connection string with the values of its secret settings hidden.</summary>
+		public static string jy(string connectionString, bool unused, string[] secretNames)
+		{
+			if (GD(connectionString)) return connectionString;
+			System.Text.StringBuilder result = new System.Text.StringBuilder();
+			foreach (string pair in connectionString.Split(';'))
+			{
+				if (pair.Length == 0) continue;
+				int equals = pair.IndexOf('=');
+				string name = equals < 0 ? pair : pair.Substring(0, equals);
+				string compact = name.Replace(" ", "").Trim();
+				if (result.Length > 0) result.Append(';');
+				result.Append(equals < 0 ? pair : name + "=" + jS(compact, pair.Substring(equals + 1), secretNames));
+			}
+			return result.ToString();
+		}
+
+		/// <summary>A cache connection string with its password hidden.</summary>
+		public static string Ud(string connectionString, bool unused) { return jy(connectionString, unused, new string[] { "pwd" }); }
 	}
 
 	/// <summary>More text helpers of the part.</summary>

@@ -1,0 +1,39 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>The message of an error, as the provider's errors and logs quote it.</summary>
+	internal static class ErrorFormatter
+	{
+		/// <summary>The error's message (that of its cause where it has none).</summary>
+		public static string X(Exception error)
+		{
+			if (error == null) return "";
+			string message = error.Message;
+			if (StringHelper.GD(message) && error.InnerException != null) return X(error.InnerException);
+			return message;
+		}
+
+		/// <summary>The error's message.</summary>
+		public static string W(Exception error) { return X(error); }
+
+		/// <summary>The error's message.</summary>
+		public static string GetMessage(Exception error) { return X(error); }
+
+		/// <summary>The error's message.</summary>
+		public static string Describe(Exception error) { return X(error); }
+	}
+
+	/// <summary>Array copies and the clock the provider times its calls with.</summary>
+	internal static class ArrayHelper
+	{
+		/// <summary>The time now, in milliseconds.</summary>
+		public static long O() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+
+		/// <summary>Copies length items from one array to another.</summary>
+		public static void t(Array source, int sourceIndex, Array target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
+
+		/// <summary>Copies length items from one array to another.</summary>
+		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
+	}
+}
