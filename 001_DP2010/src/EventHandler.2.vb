@@ -9,24 +9,6 @@ Imports DP2010.DataPointFramework.Utils
 Partial Friend Module EventHandler
 
     ''' <summary>
-    ''' Copies each property that Source and Target both declare, by name. A value one side refuses
-    ''' is skipped.
-    ''' </summary>
-    Private Sub CopyProperties(ByVal Source As Object, ByVal Target As Object)
-        Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
-        For Each TargetProperty As PropertyInfo In Target.GetType.GetProperties(Flags)
-            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags Or BindingFlags.IgnoreCase)
-            If SourceProperty Is Nothing OrElse Not SourceProperty.CanRead OrElse Not TargetProperty.CanWrite Then Continue For
-            If SourceProperty.GetIndexParameters.Length > 0 OrElse TargetProperty.GetIndexParameters.Length > 0 Then Continue For
-            Try
-                TargetProperty.SetValue(Target, SourceProperty.GetValue(Source, Nothing), Nothing)
-            Catch ex As Exception
-                LogMessageToFile("EventHandler: " & TargetProperty.Name & " not copied: " & ex.Message)
-            End Try
-        Next
-    End Sub
-
-    ''' <summary>
     ''' Shows a shape dialog over the settings of the selected shape: the data inputs first, then
     ''' the shape's settings, then Loaded. On OK the settings go back into the shape's tags.
     ''' </summary>
@@ -222,6 +204,47 @@ Partial Friend Module EventHandler
         If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
         Return DPFW.DataServer.GetData(PresProps.Name, Settings.DataConnectionID).Columns
     End Function
+
+    ''' <summary>
+    ''' A clock reads no data: its dialog edits the format only.
+    ''' </summary>
+    Private Sub ShowShapesClock(ByRef Done As Boolean)
+        Done = True
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        Dim Settings As New Design.Clock(ActivePresentation(), Shp, "")
+        Dim f As New ShapeClock
+        CopyProperties(Settings, f)
+        If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, Settings)
+    End Sub
+
+    Private Sub ShowShapesTextbox(ByRef Done As Boolean)
+        Done = True
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        EditShape(New ShapeTextbox, New Design.Textbox(ActivePresentation(), Shp, ""))
+    End Sub
+
+    Private Sub ShowShapesObject(ByRef Done As Boolean)
+        Done = True
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        EditShape(New ShapeObject, New Design.Object(ActivePresentation(), Shp, ""))
+    End Sub
+
+    Private Sub ShowShapesAudio(ByRef Done As Boolean)
+        Done = True
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        EditShape(New ShapeAudio, New Design.Audio(ActivePresentation(), Shp, ""))
+    End Sub
+
+    Private Sub ShowShapesVideo(ByRef Done As Boolean)
+        Done = True
+        Dim Shp As PowerPoint.Shape = ShapeToEdit()
+        If Shp Is Nothing Then Exit Sub
+        EditShape(New ShapeVideo, New Design.Video(ActivePresentation(), Shp, ""))
+    End Sub
 
     Private Sub ShowShapesColumnPlus1(ByRef Done As Boolean)
         Done = True

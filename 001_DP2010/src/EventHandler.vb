@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports DP2010.DataPointFramework.Utils
 
 ''' <summary>
@@ -16,6 +17,24 @@ Partial Friend Module EventHandler
     ''' <summary>
     ''' The selected shape, or Nothing after telling the user to select one.
     ''' </summary>
+    ''' <summary>
+    ''' Copies each property that Source and Target both declare, by name. A value one side refuses
+    ''' is skipped.
+    ''' </summary>
+    Private Sub CopyProperties(ByVal Source As Object, ByVal Target As Object)
+        Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
+        For Each TargetProperty As PropertyInfo In Target.GetType.GetProperties(Flags)
+            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags Or BindingFlags.IgnoreCase)
+            If SourceProperty Is Nothing OrElse Not SourceProperty.CanRead OrElse Not TargetProperty.CanWrite Then Continue For
+            If SourceProperty.GetIndexParameters.Length > 0 OrElse TargetProperty.GetIndexParameters.Length > 0 Then Continue For
+            Try
+                TargetProperty.SetValue(Target, SourceProperty.GetValue(Source, Nothing), Nothing)
+            Catch ex As Exception
+                LogMessageToFile("EventHandler: " & TargetProperty.Name & " not copied: " & ex.Message)
+            End Try
+        Next
+    End Sub
+
     Private Function ShapeToEdit() As PowerPoint.Shape
         Dim Shp As PowerPoint.Shape = SelectedShape()
         If Shp Is Nothing Then MsgBox("Select one shape on the slide first.", MsgBoxStyle.Information, _ProgramName)
@@ -172,24 +191,49 @@ Partial Friend Module EventHandler
         If Not Done Then NotAvailable("Pointer")
     End Sub
 
+    Partial Private Sub ShowShapesTextbox(ByRef Done As Boolean)
+    End Sub
+
     Public Sub ButtonShapesTextbox()
-        NotAvailable("Text box")
+        Dim Done As Boolean = False
+        ShowShapesTextbox(Done)
+        If Not Done Then NotAvailable("Text box")
+    End Sub
+
+    Partial Private Sub ShowShapesClock(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesClock()
-        NotAvailable("Clock")
+        Dim Done As Boolean = False
+        ShowShapesClock(Done)
+        If Not Done Then NotAvailable("Clock")
+    End Sub
+
+    Partial Private Sub ShowShapesObject(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesObject()
-        NotAvailable("Object")
+        Dim Done As Boolean = False
+        ShowShapesObject(Done)
+        If Not Done Then NotAvailable("Object")
+    End Sub
+
+    Partial Private Sub ShowShapesAudio(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesAudio()
-        NotAvailable("Audio")
+        Dim Done As Boolean = False
+        ShowShapesAudio(Done)
+        If Not Done Then NotAvailable("Audio")
+    End Sub
+
+    Partial Private Sub ShowShapesVideo(ByRef Done As Boolean)
     End Sub
 
     Public Sub ButtonShapesVideo()
-        NotAvailable("Video")
+        Dim Done As Boolean = False
+        ShowShapesVideo(Done)
+        If Not Done Then NotAvailable("Video")
     End Sub
 
     ''' <summary>
