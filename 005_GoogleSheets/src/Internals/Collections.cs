@@ -86,6 +86,7 @@ namespace GoogleSheets {
 		public JsonObjectMap() { }
 		public JsonObjectMap(int capacity) : base(capacity) { }
 		public void p(object key, object value) { this[key] = value; }
+		public void Put(object key, object value) { this[key] = value; }
 		public object O(object key) { return this[key]; }
 		public int A() { return Count; }
 

@@ -1,0 +1,117 @@
+using System;
+using System.Collections;
+using EvdeFen.Sql;
+using RequestParameters = SharePointProvider.RequestParameters;
+
+namespace GoogleSheets {
+	/// <summary>The kinds of metadata the metadata cache keeps (CachingDataAccess).</summary>
+	internal enum MetadataKind {
+		Catalogs,
+		Schemas,
+		Tables,
+		Views,
+		Columns,
+		Procedures,
+		ProcedureParameters,
+		Indexes
+	}
+
+	/// <summary>How much of a kind of metadata a cache entry holds: all of it or a part.</summary>
+	internal enum CacheOperation {
+		Complete,
+		Partial
+	}
+
+	/// <summary>A "Table=Column" pair of the PseudoColumns setting; '*' stands for any table or column.</summary>
+	internal sealed class PseudoColumnInfo {
+		public readonly string Table;
+		public readonly string Column;
+
+		public PseudoColumnInfo(string table, string column) {
+			Table = table;
+			Column = column;
+		}
+	}
+
+	/// <summary>The text of an error with its stack trace, as the metadata layer logs it.</summary>
+	internal static class ChecksumException {
+		public static string GetStackTrace(Exception e) {
+			return e == null ? null : e.ToString();
+		}
+	}
+
+	/// <summary>
+	/// Column helpers of the metadata: Create makes a column description of a metadata table,
+	/// CreateWithExtraInfo one with extra information, A gives the type name of a data type,
+	/// ParsePseudoColumns reads the PseudoColumns setting for a table and ContainsPseudoColumn
+	/// tells whether a column is among its pairs.
+	/// </summary>
+	internal static class ColumnFactory {
+		public static ColumnInfo Create(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, RequestParameters extra, bool isAutoIncrement) {
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), ErrorContext.YD(size, 0), 0, 0, typeName,
+				false, false, ErrorContext.Ys(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+		}
+
+		public static ColumnInfo CreateWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, RequestParameters extra, bool isAutoIncrement,
+			bool isDbGenerated, object source, IDictionary extraInfo) {
+			RequestParameters values = new RequestParameters();
+			if (extraInfo != null) foreach (DictionaryEntry e in extraInfo) values.Add(Convert.ToString(e.Key), e.Value);
+			return Create(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+		}
+
+		public static ExpressionList<PseudoColumnInfo> ParsePseudoColumns(string setting, string table) {
+			ExpressionList<PseudoColumnInfo> pairs = new ExpressionList<PseudoColumnInfo>();
+			if (ErrorContext.fY(setting)) return pairs;
+			foreach (string item in setting.Split(',')) {
+				string pair = item.Trim();
+				int eq = pair.IndexOf('=');
+				if (eq <= 0) continue;
+				string t = pair.Substring(0, eq).Trim();
+				if (t == "*" || ErrorContext.YP(t, table)) pairs.Add(new PseudoColumnInfo(t, pair.Substring(eq + 1).Trim()));
+			}
+			return pairs;
+		}
+
+		public static bool ContainsPseudoColumn(ExpressionList<PseudoColumnInfo> pairs, string column) {
+			for (int i = 0; i < pairs.GetCount(); i++) {
+				string name = pairs.ItemAt(i).Column;
+				if (name == "*" || ErrorContext.YP(name, column)) return true;
+			}
+			return false;
+		}
+
+		/// <summary>The type name of a data type, as schema files write it.</summary>
+		public static string A(int dataType) {
+			switch (dataType) {
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return "boolean";
+				case ColumnInfo.DATA_TYPE_INTEGER: case ColumnInfo.DATA_TYPE_SMALLINT: case ColumnInfo.DATA_TYPE_TINYINT: return "int";
+				case ColumnInfo.DATA_TYPE_BIGINT: return "long";
+				case ColumnInfo.DATA_TYPE_DATE: return "date";
+				case ColumnInfo.DATA_TYPE_TIMESTAMP: return "datetime";
+				case ColumnInfo.DATA_TYPE_TIME: return "time";
+				case ColumnInfo.DATA_TYPE_DECIMAL: return "decimal";
+				case ColumnInfo.DATA_TYPE_DOUBLE: return "double";
+				case ColumnInfo.DATA_TYPE_FLOAT: return "float";
+				case ColumnInfo.DATA_TYPE_BINARY: return "binary";
+				default: return "string";
+			}
+		}
+
+		private static int DataType(string typeName) {
+			switch ((typeName ?? "").ToLowerInvariant()) {
+				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
+				case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;
+				case "long": case "bigint": return ColumnInfo.DATA_TYPE_BIGINT;
+				case "date": return ColumnInfo.DATA_TYPE_DATE;
+				case "datetime": case "timestamp": return ColumnInfo.DATA_TYPE_TIMESTAMP;
+				case "time": return ColumnInfo.DATA_TYPE_TIME;
+				case "decimal": return ColumnInfo.DATA_TYPE_DECIMAL;
+				case "double": return ColumnInfo.DATA_TYPE_DOUBLE;
+				case "float": return ColumnInfo.DATA_TYPE_FLOAT;
+				default: return ColumnInfo.DATA_TYPE_VARCHAR;
+			}
+		}
+	}
+}
