@@ -23,6 +23,10 @@ namespace System.Data.CData.SharePoint
 	{
 		private readonly string text;
 		private int pos;
+		/// <summary>The character between pairs (';' unless set otherwise).</summary>
+		protected char separator = ';';
+		/// <summary>Whether a part without '=' is a key with no value (else it is skipped).</summary>
+		protected bool bareKeys;
 
 		public CSTokenizer(string text) { this.text = text ?? ""; }
 
@@ -32,9 +36,17 @@ namespace System.Data.CData.SharePoint
 			while (this.pos < this.text.Length)
 			{
 				int eq = this.text.IndexOf('=', this.pos);
-				int semi = this.text.IndexOf(';', this.pos);
+				int semi = this.text.IndexOf(this.separator, this.pos);
 				if (eq < 0 || (semi >= 0 && semi < eq))
 				{
+					if (this.bareKeys)
+					{
+						int end = semi < 0 ? this.text.Length : semi;
+						string bare = this.text.Substring(this.pos, end - this.pos).Trim();
+						this.pos = end + 1;
+						if (bare.Length > 0) return new ODataProvider.ParsedSettings(bare, null);
+						continue;
+					}
 					if (semi < 0) { this.pos = this.text.Length; return null; }
 					this.pos = semi + 1;
 					continue;
@@ -64,11 +76,11 @@ namespace System.Data.CData.SharePoint
 					}
 					value.Append(c);
 				}
-				int next = this.text.IndexOf(';', this.pos);
+				int next = this.text.IndexOf(this.separator, this.pos);
 				this.pos = next < 0 ? this.text.Length : next + 1;
 				return value.ToString();
 			}
-			int end = this.text.IndexOf(';', this.pos);
+			int end = this.text.IndexOf(this.separator, this.pos);
 			if (end < 0) end = this.text.Length;
 			string plain = this.text.Substring(this.pos, end - this.pos).Trim();
 			this.pos = end + 1;
@@ -115,5 +127,11 @@ namespace ODataProvider
 
 		/// <summary>The next pair, or null at the end.</summary>
 		public ParsedSettings G() { return (ParsedSettings)this.Next(); }
+
+		/// <summary>Sets the character between pairs.</summary>
+		public void b(char value) { this.separator = value; }
+
+		/// <summary>Sets whether a part without '=' is read as a key with no value.</summary>
+		public void r(bool value) { this.bareKeys = value; }
 	}
 }

@@ -65,6 +65,18 @@ namespace ODataProvider
 		/// <summary>The message of the exception.</summary>
 		public static string WL(Exception error) { return error == null ? "" : error.Message; }
 
+		/// <summary>The format with two values filled in.</summary>
+		public static string Uo(string format, object first, object second) { return string.Format(format, first, second); }
+
+		/// <summary>The path of a folder within a location.</summary>
+		public static string G(string location, string folder, bool unused) { return GD(location) ? folder : System.IO.Path.Combine(location, folder); }
+
+		/// <summary>Whether two texts compare as expected under the comparison (a System.StringComparison value).</summary>
+		public static bool G(string first, int comparison, string second, int expected) { return string.Compare(first, second, (StringComparison)comparison) == expected; }
+
+		/// <summary>The folder of a file path ("" when it has none).</summary>
+		public static string Y(string path) { return GD(path) ? "" : (System.IO.Path.GetDirectoryName(path) ?? ""); }
+
 		/// <summary>The key a connection setting is kept under: the name in lower case ("" for null).</summary>
 		public static string Gs(string name) { return GO(name); }
 
@@ -199,6 +211,9 @@ namespace ODataProvider
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
 		public static bool EqualsIgnoreCase(string first, string second) { return e(first, second); }
+
+		/// <summary>The part of the text from start up to (not including) end.</summary>
+		public static string a(string text, int start, int end) { return text.Substring(start, end - start); }
 	}
 
 	/// <summary>The provider's SQL options (DbOptions), as the connections configure them.</summary>
