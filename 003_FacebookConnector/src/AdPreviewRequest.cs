@@ -4,13 +4,13 @@ namespace FacebookConnector
 {
     internal class AdPreviewRequest : ReportRequestBase, IRequestHandler, IResponseSink
     {
-		public String GetPageToken()
+		public String GetDescription()
 		{
 			String token = "";
 			return token;
 		}
 
-		public void FetchPreview(IRequestContext context)
+		public void Execute(IRequestContext context)
 		{
 			Begin(context);
 			RequestParams.hQ("RelationType", "previews");

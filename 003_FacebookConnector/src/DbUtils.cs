@@ -392,7 +392,7 @@ namespace FacebookConnector
                 }
                 else {
 
-                    SQLQuery[] slices = slicer.mD(Connection, translated);
+                    SQLQuery[] slices = slicer.SplitQuery(Connection, translated);
 
                     if ( slices != null && slices.Length > 0 ) {
 

@@ -10,7 +10,7 @@ namespace FacebookConnector
     /// </summary>
     internal class DeleteEntityOperation : ReportRequestBase, IRequestHandler, IResponseSink {
 
-    public string Describe() {
+    public string GetDescription() {
         TextBuilder builder = new TextBuilder();
         builder.Be("<mirorel:info                     desc='Performs a Facebook delete.'>");
 

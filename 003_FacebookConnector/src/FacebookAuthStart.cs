@@ -5,7 +5,7 @@ namespace FacebookConnector
 {
     internal class FacebookAuthStart : ReportRequestBase, IRequestHandler
     {
-        public string Describe()
+        public string GetDescription()
         {
             System.Text.StringBuilder stringBuilder = new System.Text.StringBuilder();
             stringBuilder.Append("<mirorel:info    desc='Gets an AuthURL from Facebook. You will request the auth token from this URL.'>");

@@ -6,7 +6,7 @@ namespace FacebookConnector
     {
         private CountingMap<string, string> internalNames = new CountingMap<string, string>();
 
-        public string Describe()
+        public string GetDescription()
         {
             System.Text.StringBuilder stringBuilder = new System.Text.StringBuilder();
             stringBuilder.Append("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
@@ -272,7 +272,7 @@ namespace FacebookConnector
                 }
             }
         }
-        public void AddRow(IParameterBag entity)
+        public void CollectResult(IParameterBag entity)
         {
             IResultRow row = ((IResultRowSource)(object)entity).F();
             Rows.Add(row);

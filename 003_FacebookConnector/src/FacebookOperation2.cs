@@ -4,7 +4,7 @@ namespace FacebookConnector
 {
     internal class FacebookOperation2 : ReportRequestBase, IRequestHandler, IResponseSink
     {
-        public string Describe()
+        public string GetDescription()
         {
             System.Text.StringBuilder stringBuilder = new System.Text.StringBuilder();
             stringBuilder.Append("<mirorel:info                     desc='Performas a FacebookOps operation.'>");

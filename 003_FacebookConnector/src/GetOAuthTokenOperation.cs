@@ -7,7 +7,7 @@ namespace FacebookConnector
     internal class GetOAuthTokenOperation : ReportRequestBase, IRequestHandler 
     {
 
-    public string Describe() {
+    public string GetDescription() {
         TextBuilder builder = new TextBuilder();
         builder.Be("<mirorel:info                     desc='Gets the OAuthToken from Facebook.'>");
 

@@ -148,7 +148,7 @@ namespace FacebookConnector
 			PostVideoViewsPaidUnique
 		}
 
-		public string GetHelpXml()
+		public string GetDescription()
 		{
 			TextBuilder b = new TextBuilder();
 			b.Be("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
@@ -283,7 +283,7 @@ namespace FacebookConnector
 						seenNames.Add(valueNames[nameIndex]);
 					}
 				}
-				else if (row.GetValueCount("value") == 1 && !Strings.IsNullOrEmpty(row.GetValue("value")) && seenNames.Count() == 0)
+				else if (row.GetValueCount("value") == 1 && !Strings.IsNullOrEmpty(row.GetValue("value")) && seenNames.Count == 0)
 				{
 					InsightColumn column = default(InsightColumn);
 					column.ColumnName = "Value";
@@ -313,7 +313,7 @@ namespace FacebookConnector
 			bb.Be("  <api:info title=\"" + insightName + "\" description=\"" + description + ".\">\r\n\r\n");
 			bb.Be("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");
 			bb.Be("    <attr name=\"EndTime\" xs:type=\"datetime\" readonly=\"true\" required=\"true\" description=\"The most recent date this insight data is relevant for.\"/>\r\n");
-			for (int columnIndex = 0; columnIndex < columns.Count(); columnIndex++)
+			for (int columnIndex = 0; columnIndex < columns.Count; columnIndex++)
 			{
 				InsightColumn column = columns.Get(columnIndex);
 				bb.Be("    <attr name=\"" + column.ColumnName + "\" xs:type=\"" + column.DataType + "\" readonly=\"true\" required=\"false\" description=\"" + column.Description + "\"/>\r\n");

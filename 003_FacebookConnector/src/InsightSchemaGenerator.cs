@@ -9,7 +9,7 @@ namespace FacebookConnector
     /// Returns the metadata of the API class, including its functional description, input and output parameters.
     /// </summary>
     /// <returns>Returns the API info descriptor as an xml string.</returns>
-    public string BuildDescriptionXml()
+    public string GetDescription()
     {
       // The descriptor is built fresh on each call from the fixed strings in TableSchemaMetadata.
       return TableSchemaMetadata();

@@ -1202,7 +1202,7 @@ namespace FacebookConnector {
           scales.Add(definition.Scale);
           nullables.Add(definition.IsNullable ? "true" : "false");
           defaults.Add(definition.DefaultValue);
-          autoIncrements.Add(definition.AutoIncrement);
+          autoIncrements.Add(definition.AutoIncrement ? "true" : "false");
         }
 
         Input.O("columnname", columnNames);

@@ -11,7 +11,7 @@ namespace FacebookConnector {
       /// Builds the metadata that declares this operation's inputs and outputs; names here must
       /// match the keys the code reads.
       /// </summary>
-      public string BuildDescription() {
+      public string GetDescription() {
           TextBuilder builder = new TextBuilder();
           builder.Be("<mirorel:info desc='Get access token or get new access token by refresh token.'>");
             builder.Be("<input name='Scope' desc='The specific permissions request from the user.'/>");
@@ -41,7 +41,7 @@ namespace FacebookConnector {
       /// Runs the token flow. A flow failure is rethrown as a connector error carrying the server's
       /// message and code.
       /// </summary>
-      public void Authenticate(IRequestContext pLstInputs) {
+      public void Execute(IRequestContext pLstInputs) {
             this.requestContext = pLstInputs;
             var oauthUtils = OAuthRequest.yx(pLstInputs);
             oauthUtils.V("2.0");

@@ -4,7 +4,7 @@ namespace FacebookConnector
 {
     internal class OAuthRefreshTokenHandler : ReportRequestBase, IRequestHandler
     {
-        public string Describe()
+        public string GetDescription()
         {
             return null;
         }

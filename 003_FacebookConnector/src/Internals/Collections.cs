@@ -14,6 +14,10 @@ namespace FacebookConnector
 		{
 		}
 
+		public ItemList(int capacity) : base(capacity)
+		{
+		}
+
 		public ItemList(IEnumerable<T> items) : base(items)
 		{
 		}
@@ -26,6 +30,11 @@ namespace FacebookConnector
 		public int H()
 		{
 			return Count;
+		}
+
+		public T Get(int index)
+		{
+			return this[index];
 		}
 
 		public T RK(int index)
@@ -62,6 +71,35 @@ namespace FacebookConnector
 	/// <summary>A list of results (rows, names), with the same members as ItemList.</summary>
 	internal class ResultList<T> : ItemList<T>
 	{
+		public ResultList()
+		{
+		}
+
+		public ResultList(int capacity) : base(capacity)
+		{
+		}
+
+		/// <summary>A name, value, name, value... list as a map.</summary>
+		public static implicit operator System.Collections.Hashtable(ResultList<T> pairs)
+		{
+			System.Collections.Hashtable map = new System.Collections.Hashtable(StringComparer.OrdinalIgnoreCase);
+			for (int i = 0; pairs != null && i + 1 < pairs.Count; i += 2)
+			{
+				map[Convert.ToString(pairs[i])] = pairs[i + 1];
+			}
+			return map;
+		}
+
+		/// <summary>A name, value, name, value... list as the extra info of a column.</summary>
+		public static implicit operator SharePointProvider.RequestParameters(ResultList<T> pairs)
+		{
+			SharePointProvider.RequestParameters map = new SharePointProvider.RequestParameters();
+			for (int i = 0; pairs != null && i + 1 < pairs.Count; i += 2)
+			{
+				map.Add(Convert.ToString(pairs[i]), pairs[i + 1]);
+			}
+			return map;
+		}
 	}
 
 	/// <summary>A list of values, with the same members as ItemList.</summary>
@@ -116,6 +154,12 @@ namespace FacebookConnector
 		{
 		}
 
+		/// <summary>The pairs as a map.</summary>
+		public static implicit operator System.Collections.Hashtable(TokenRequest request)
+		{
+			return request == null ? null : new System.Collections.Hashtable(request, StringComparer.OrdinalIgnoreCase);
+		}
+
 		public void O(string key, object value)
 		{
 			this[key] = value;
@@ -163,6 +207,11 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The item at an index.</summary>
+		public object V(int index)
+		{
+			return this[index];
+		}
+
 		public object O(int index)
 		{
 			return this[index];
@@ -241,6 +290,11 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Registers a value under a key (k).</summary>
+		public bool Contains(object key)
+		{
+			return key is TKey && ContainsKey((TKey)key);
+		}
+
 		public void k(TKey key, TValue value)
 		{
 			Set(key, value);

@@ -20,6 +20,11 @@ namespace FacebookConnector
 		void mQ(string name, string value, int index);
 		void wK(string name);
 		Hashtable wt();
+		bool wn();
+		void Set(string name, string value);
+		string GetValue(string name);
+		int GetValueCount(string name);
+		string[] GetNamesLike(string pattern);
 	}
 
 	/// <summary>A row of named values: the IParameterBag that operations fill and results hold.</summary>
@@ -85,6 +90,22 @@ namespace FacebookConnector
 			{
 				order.RemoveAll(n => string.Equals(n, name, StringComparison.OrdinalIgnoreCase));
 			}
+		}
+
+		public void Set(string name, string value) { hQ(name, value); }
+		public string GetValue(string name) { return wf(name); }
+		public int GetValueCount(string name) { return iZ(name); }
+
+		/// <summary>The names that match a pattern with * wildcards, in the order they were set.</summary>
+		public string[] GetNamesLike(string pattern)
+		{
+			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("\\*", ".*") + "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+			return order.FindAll(n => like.IsMatch(n)).ToArray();
+		}
+
+		public bool wn()
+		{
+			return false;
 		}
 
 		public Hashtable wt()
@@ -172,6 +193,14 @@ namespace FacebookConnector
 			values.wK(name);
 		}
 
+		/// <summary>The names that match a pattern with * wildcards (r).</summary>
+		public ObjectList2 r(string pattern)
+		{
+			ObjectList2 names = new ObjectList2();
+			names.AddRange(values.GetNamesLike(pattern));
+			return names;
+		}
+
 		public ResultRow S()
 		{
 			return values;
@@ -212,6 +241,10 @@ namespace FacebookConnector
 		object wh(string name);
 		object we(string name);
 		void wo(IRequestHandler handler);
+		string GetInput(string name);
+		void SetOutput(string name, string value);
+		void ef(string title, string message);
+		void AddMessage(string title, string message);
 		void eD(IRequestHandler handler, IParameterBag inputs);
 		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
 	}
@@ -221,6 +254,7 @@ namespace FacebookConnector
 	{
 		void eD(IRequestHandler handler, IParameterBag inputs);
 		void Z(IRequestHandler handler, IParameterBag inputs, IResponseSink sink, IParameterBag item);
+		IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs);
 		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
 	}
 
@@ -312,6 +346,21 @@ namespace FacebookConnector
 			else
 			{
 				rows.Add(row);
+			}
+		}
+
+		public string GetInput(string name) { return wn(name); }
+		public void SetOutput(string name, string value) { eB(name, value); }
+		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
+		public void AddMessage(string title, string message) { ef(title, message); }
+
+		/// <summary>The messages of the run (ef), as title and text: written to the log.</summary>
+		public void ef(string title, string message)
+		{
+			ConnectionSession connection = wh("connection") as ConnectionSession;
+			if (connection != null)
+			{
+				connection.LogMessage(title + ": " + message, 1);
 			}
 		}
 

@@ -30,11 +30,138 @@ namespace FacebookConnector
 		{
 			return GetDbType(type);
 		}
+
+		/// <summary>The query as the data source takes it (A): no translation here.</summary>
+		public static SQLQuery A(SQLQuery query, ColumnMetadata columns)
+		{
+			return query;
+		}
+
+		/// <summary>Whether the table's columns change with each query (y): none do here.</summary>
+		public static bool y(ConnectionSession session, SQLQuery query)
+		{
+			return false;
+		}
+
+		/// <summary>Whether the result's columns are those the response gives (F): not for these tables.</summary>
+		public static bool F(SQLQuery query, ConnectionSession session)
+		{
+			return false;
+		}
+
+		/// <summary>Whether the statement is a batch of several (Vh).</summary>
+		public static bool Vh(SqlStatement statement)
+		{
+			return false;
+		}
+
+		/// <summary>Parameter values stay as given; dates are written by the operations (k).</summary>
+		public static void k(SqlParser parser, QueryParameterCollection parameters, string datetimeFormat)
+		{
+		}
+
+		/// <summary>Whether an InitiateOAuth value means on (W).</summary>
+		public static bool W(string value)
+		{
+			return Strings.xj(value, false) || Strings.xv(value, "ON");
+		}
+
+		/// <summary>The values the criteria compare the column with by equality (y), joined by AND or OR.</summary>
+		public static void y(SqlConditionNode criteria, ItemList<string> values, string column)
+		{
+			SqlCondition condition = criteria as SqlCondition;
+			if (condition != null)
+			{
+				y(condition.GetLeft() as SqlConditionNode, values, column);
+				y(condition.GetRight() as SqlConditionNode, values, column);
+				return;
+			}
+			SqlCriteria c = criteria as SqlCriteria;
+			if (c == null || c.GetOperator() != ComparisonType.EQUAL)
+			{
+				return;
+			}
+			SqlColumn left = c.GetLeft() as SqlColumn;
+			SqlValueExpression right = c.GetRight() as SqlValueExpression;
+			if (left != null && right != null && !right.IsParameter() && string.Equals(left.GetColumnName(), column, StringComparison.OrdinalIgnoreCase))
+			{
+				SqlValue v = right.Evaluate();
+				if (v.GetValueType() != SqlValueType.NULL)
+				{
+					values.Add(v.GetValueAsString(""));
+				}
+			}
+		}
 	}
 
 	/// <summary>Names of the engine's type codes, as operations send them (FieldType#).</summary>
 	internal static class ColumnDefinitionFactory
 	{
+		/// <summary>The type code of a type name of the schema files (W).</summary>
+		public static int W(string typeName)
+		{
+			switch ((typeName ?? "string").ToLowerInvariant())
+			{
+				case "bool": case "boolean": return EngineColumn.DATA_TYPE_BOOLEAN;
+				case "int": case "integer": return EngineColumn.DATA_TYPE_INTEGER;
+				case "long": case "bigint": return EngineColumn.DATA_TYPE_BIGINT;
+				case "smallint": case "short": return EngineColumn.DATA_TYPE_SMALLINT;
+				case "tinyint": return EngineColumn.DATA_TYPE_TINYINT;
+				case "double": return EngineColumn.DATA_TYPE_DOUBLE;
+				case "float": return EngineColumn.DATA_TYPE_FLOAT;
+				case "decimal": return EngineColumn.DATA_TYPE_DECIMAL;
+				case "date": return EngineColumn.DATA_TYPE_DATE;
+				case "datetime": case "timestamp": return EngineColumn.DATA_TYPE_TIMESTAMP;
+				case "time": return EngineColumn.DATA_TYPE_TIME;
+				case "binary": case "blob": return EngineColumn.DATA_TYPE_BINARY;
+				default: return EngineColumn.DATA_TYPE_VARCHAR;
+			}
+		}
+
+		/// <summary>Whether a type has a precision (E).</summary>
+		public static bool E(int typeCode)
+		{
+			return typeCode == EngineColumn.DATA_TYPE_DECIMAL || typeCode == EngineColumn.DATA_TYPE_DOUBLE || typeCode == EngineColumn.DATA_TYPE_FLOAT;
+		}
+
+		/// <summary>Size, precision and scale of a column (B): those given, else the type's.</summary>
+		public static int[] B(IDataConnection connection, int typeCode, string size, string precision, string scale, bool keyOrReference)
+		{
+			int[] sizes = ProviderDefaults.r(typeCode, precision, scale);
+			int given;
+			if (int.TryParse(size, NumberStyles.Integer, CultureInfo.InvariantCulture, out given) && given > 0)
+			{
+				sizes[0] = given;
+			}
+			return sizes;
+		}
+
+		/// <summary>The native type code of a type name (d).</summary>
+		public static int d(string typeName)
+		{
+			return W(typeName);
+		}
+
+		/// <summary>The table a deleted-rows table name stands for (C).</summary>
+		public static string C(string tableName)
+		{
+			return tableName.EndsWith("_Deleted", StringComparison.OrdinalIgnoreCase) ? tableName.Substring(0, tableName.Length - "_Deleted".Length) : tableName;
+		}
+
+		/// <summary>A procedure parameter of a metadata row (B).</summary>
+		public static SpParameterInfo B(string catalog, string schema, string procedure, string name, string direction, bool required, string typeName, string size, string scale, string description, int ordinal, ResultList<string> properties)
+		{
+			int paramType = Strings.xv(direction, "OUTPUT") || Strings.xv(direction, "OUT") ? 4 : Strings.xv(direction, "INOUT") ? 2 : 1;
+			int[] sizes = B(null, W(typeName), size, null, scale, false);
+			return new SpParameterInfo(ordinal, null, catalog, schema, procedure, name, paramType, W(typeName), sizes[0], sizes[2], true, required, typeName, description, (System.Collections.Hashtable)properties);
+		}
+
+		/// <summary>Whether the schema file of a table exists (y).</summary>
+		public static SchemaFileStatus y(string folder, PreferenceStore store, string table)
+		{
+			return System.IO.File.Exists(System.IO.Path.Combine(folder, table + ".rsd")) ? SchemaFileStatus.UpToDate : SchemaFileStatus.Missing;
+		}
+
 		public static string N(int dataType)
 		{
 			switch (dataType)
@@ -60,15 +187,21 @@ namespace FacebookConnector
 	internal static class ExecutionFlags
 	{
 		/// <summary>KeyInfo: key columns are reported.</summary>
-		public static int x(int flags)
+		public static bool x(int flags)
 		{
-			return flags & (int)CommandBehavior.KeyInfo;
+			return (flags & (int)CommandBehavior.KeyInfo) != 0;
+		}
+
+		/// <summary>The flags of a result at a depth of nested statements (q).</summary>
+		public static int q(int depth)
+		{
+			return depth;
 		}
 
 		/// <summary>SchemaOnly.</summary>
-		public static int u(int flags)
+		public static bool u(int flags)
 		{
-			return flags & (int)CommandBehavior.SchemaOnly;
+			return (flags & (int)CommandBehavior.SchemaOnly) != 0;
 		}
 	}
 
@@ -151,7 +284,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The schema table of a result: one row per column, named after the source.</summary>
-		public static DataTable W(EngineColumn[] columns, string sourceName, int flags)
+		public static DataTable W(EngineColumn[] columns, string sourceName, bool flags)
 		{
 			DataTable table = new DataTable("SchemaTable");
 			table.Columns.Add("ColumnName", typeof(string));
@@ -217,8 +350,29 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Makes the formula a result column evaluates from its function.</summary>
-	internal static class FormulaBuilder
+	internal class FormulaBuilder
 	{
+		private readonly ConnectionSession session;
+		private SqlParser parser;
+
+		public FormulaBuilder(ConnectionSession session)
+		{
+			this.session = session;
+		}
+
+		/// <summary>Takes the statement whose formula columns are built (E).</summary>
+		public void E(SqlParser parser, object options)
+		{
+			this.parser = parser;
+		}
+
+		/// <summary>The formula of a column: the function the session resolves for it.</summary>
+		public IFormula Formula(SqlFormulaColumn column)
+		{
+			IFunction function = FormulaEvaluator.g(session, parser == null ? null : parser.GetStatement(), column, null, null, null);
+			return function == null ? null : C(function, column, null);
+		}
+
 		public static IFormula C(IFunction function, SqlFormulaColumn formula, object data)
 		{
 			return new FunctionFormula(function);

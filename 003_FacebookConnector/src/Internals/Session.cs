@@ -217,7 +217,7 @@ namespace FacebookConnector
 	/// without case), the data access chain statements run through (ConnectorConfiguration), the
 	/// row limit and the log listener. It is the IDataConnection the data access layers get.
 	/// </summary>
-	internal class ConnectionSession : Connection, IDataConnection
+	internal partial class ConnectionSession : Connection, IDataConnection
 	{
 		private readonly Dictionary<string, string> properties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		private SessionListener listener;

@@ -220,7 +220,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>An error of the given code with the formatted message and its cause.</summary>
-		public static ConnectorException y(string code, string format, Exception inner, object[] args)
+		public static ConnectorException y(string code, string format, Exception inner, params object[] args)
 		{
 			return new ConnectorException(code, Format(format, args), inner);
 		}
@@ -241,6 +241,12 @@ namespace FacebookConnector
 		public string u()
 		{
 			return GetCode();
+		}
+
+		/// <summary>The message.</summary>
+		public string W()
+		{
+			return Message;
 		}
 	}
 

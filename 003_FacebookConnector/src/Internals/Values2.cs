@@ -14,7 +14,7 @@ namespace FacebookConnector
 	{
 		private static readonly DateTime Epoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
 		private static readonly string[] Formats = { "yyyy-MM-dd'T'HH:mm:ssK", "yyyy-MM-dd'T'HH:mm:ss.FFFFFFFK", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd'T'HH:mm:ss", "yyyy-MM-dd HH:mm", "yyyy-MM-dd", "yyyy/MM/dd", "MM/dd/yyyy HH:mm:ss", "MM/dd/yyyy" };
-		private readonly DateTime value;
+		private DateTime value;
 
 		public ProviderDateTime() : this(DateTime.Now)
 		{
@@ -77,6 +77,12 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Unix seconds.</summary>
+		/// <summary>Moves the date by days (j).</summary>
+		public void j(int days)
+		{
+			value = value.AddDays(days);
+		}
+
 		public long os()
 		{
 			DateTime utc = value.Kind == DateTimeKind.Utc ? value : value.ToUniversalTime();
@@ -119,6 +125,21 @@ namespace FacebookConnector
 		public ColumnMetadata(EngineColumn[] columns)
 		{
 			this.columns = columns ?? new EngineColumn[0];
+		}
+
+		public EngineColumn E(int index)
+		{
+			return columns[index];
+		}
+
+		public EngineColumn Info(int index)
+		{
+			return columns[index];
+		}
+
+		public int x(string name, string table)
+		{
+			return C(name);
 		}
 
 		public int x()
