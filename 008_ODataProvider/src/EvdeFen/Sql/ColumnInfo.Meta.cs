@@ -31,6 +31,11 @@ namespace EvdeFen.Sql
                 false, false, false, true, true, false, false, null, null, null) {
         }
 
+        /// <summary>info with the extra info of a dictionary in place of its own.</summary>
+        public ColumnInfo(ColumnInfo info, System.Collections.IDictionary extraInfo)
+         : this(info, ToParameters((object)extraInfo)) {
+        }
+
         /// <summary>The data type binary values of the column are read as; 0 when none is set.</summary>
         public int GetBinaryDataType() {
             return _binaryDataType;
