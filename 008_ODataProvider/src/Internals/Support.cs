@@ -2,9 +2,11 @@ using System;
 
 namespace ODataProvider
 {
-	/// <summary>The message of an error, as the provider's errors and logs quote it.</summary>
-	internal static class ErrorFormatter
+	/// <summary>An error of the data connection's own checks; its statics give the message of an error, as the provider's errors and logs quote it.</summary>
+	internal class ErrorFormatter : Exception
 	{
+		public ErrorFormatter(string message) : base(message) { }
+
 		/// <summary>The error's message (that of its cause where it has none).</summary>
 		public static string X(Exception error)
 		{
@@ -22,6 +24,13 @@ namespace ODataProvider
 
 		/// <summary>The error's message.</summary>
 		public static string Describe(Exception error) { return X(error); }
+	}
+
+	/// <summary>The data connection's log and message texts, with their values filled in.</summary>
+	internal static class eA
+	{
+		/// <summary>The format with the values filled in.</summary>
+		public static string O(string format, params object[] values) { return values == null || values.Length == 0 ? format : string.Format(format, values); }
 	}
 
 	/// <summary>Array copies and the clock the provider times its calls with.</summary>

@@ -5,29 +5,30 @@ using EvdeFen.Sql;
 namespace ODataProvider
 {
 	/// <summary>The columns of a table (the engine's ColumnInfo), found by name or alias, case ignored.</summary>
-	internal sealed class ColumnResolver
+	internal sealed class ColumnResolver : ObjectListBase<ColumnInfo>
 	{
-		private List<ColumnInfo> columns = new List<ColumnInfo>();
+		public ColumnResolver() : base(null) { }
 
-		public ColumnResolver() { }
-
-		public ColumnResolver(ColumnInfo[] columns) { if (columns != null) this.columns.AddRange(columns); }
-
-		/// <summary>Adds a column.</summary>
-		public void Add(ColumnInfo column) { this.columns.Add(column); }
-
-		/// <summary>The number of columns.</summary>
-		public int e() { return this.columns.Count; }
+		public ColumnResolver(ColumnInfo[] columns) : base(columns) { }
 
 		/// <summary>The column at the index.</summary>
-		public ColumnInfo Cy(int index) { return this.columns[index]; }
+		public ColumnInfo Cy(int index) { return this.g[index]; }
+
+		/// <summary>The column at the index.</summary>
+		public ColumnInfo e(int index) { return this.h(index); }
+
+		/// <summary>Adds a column.</summary>
+		public void Y(ColumnInfo column) { this.Add(column); }
+
+		/// <summary>The columns as an array.</summary>
+		public ColumnInfo[] W() { return this.g.O(); }
 
 		/// <summary>The index of the column with the name or alias, -1 when there is none.</summary>
 		public int W(string name, string alias)
 		{
-			for (int i = 0; i < this.columns.Count; i++)
+			for (int i = 0; i < this.g.Count; i++)
 			{
-				ColumnInfo column = this.columns[i];
+				ColumnInfo column = this.g[i];
 				if (string.Equals(column.GetColumnName(), name, StringComparison.OrdinalIgnoreCase)
 					|| (!string.IsNullOrEmpty(alias) && string.Equals(column.GetColumnAlias(), alias, StringComparison.OrdinalIgnoreCase)))
 				{
@@ -37,11 +38,58 @@ namespace ODataProvider
 			return -1;
 		}
 
+		/// <summary>Whether a column has the name or alias.</summary>
+		public bool b(string name, string alias) { return this.W(name, alias) >= 0; }
+
+		/// <summary>The column with the name or alias, or null.</summary>
+		public ColumnInfo X(string name, string alias)
+		{
+			int index = this.W(name, alias);
+			return index < 0 ? null : this.g[index];
+		}
+
 		/// <summary>The column with the name, or null.</summary>
 		public ColumnInfo h(string name)
 		{
 			int index = this.W(name, name);
-			return index < 0 ? null : this.columns[index];
+			return index < 0 ? null : this.g[index];
+		}
+
+		/// <summary>
+		/// The columns of the table without its hidden (pseudo) columns, but those the PseudoColumns
+		/// setting names: a comma-separated list of "Table.Column" or "Column" entries, "*" for all.
+		/// </summary>
+		public ColumnResolver l(string tableName, bool includeAll, string pseudoColumns)
+		{
+			ColumnResolver result = new ColumnResolver();
+			string[] named = StringHelper.b(pseudoColumns, true, ",", true);
+			foreach (ColumnInfo column in this.g)
+			{
+				bool keep = includeAll || !column.GetIsHidden();
+				for (int i = 0; !keep && i < named.Length; i++)
+				{
+					keep = named[i] == "*" || StringHelper.sN(named[i], column.GetColumnName()) || StringHelper.sN(named[i], tableName + "." + column.GetColumnName());
+				}
+				if (keep) result.Add(column);
+			}
+			return result;
+		}
+
+		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
+
+		protected internal override string GetFieldValue(ColumnInfo item, string propertyName)
+		{
+			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.sN(propertyName, "TableName")) return item.GetTableName();
+			return item.GetColumnName();
+		}
+
+		/// <summary>In context 1001 only the hidden flag decides: hidden columns are left out.</summary>
+		protected internal override bool IsVisible(ColumnInfo item, int context, string pattern, string propertyName)
+		{
+			if (context == 1001) return !item.GetIsHidden();
+			return this.n(item, context, pattern, propertyName);
 		}
 	}
 }
