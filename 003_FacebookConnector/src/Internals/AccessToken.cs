@@ -61,6 +61,7 @@ namespace FacebookConnector
 			Copy(connection, "proxyuser", parameters, "proxy_user");
 			Copy(connection, "proxypassword", parameters, "proxy_password");
 			Copy(connection, "timeout", parameters, "timeout");
+			Copy(connection, "sslservercert", parameters, "sslcert");
 			Copy(connection, "oauthclientsecret", parameters, "client_secret");
 			Copy(connection, "aggregateformat", parameters, "AggregateFormat");
 			Copy(connection, "supportenhancedsql", parameters, "SupportEnhancedSQL");

@@ -121,6 +121,12 @@ namespace FacebookConnector
 				web.Timeout = timeout * 1000;
 				web.ReadWriteTimeout = timeout * 1000;
 			}
+			string serverCert = request.Settings.wf("sslcert");
+			if (!Strings.vN(serverCert))
+			{
+				// SSLServerCert: only the certificate with this thumbprint is accepted.
+				web.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => certificate != null && string.Equals(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate).Thumbprint, serverCert.Replace(" ", "").Replace(":", ""), StringComparison.OrdinalIgnoreCase);
+			}
 			string proxyServer = request.Settings.wf("proxy_server");
 			if (!Strings.vN(proxyServer))
 			{

@@ -8,9 +8,45 @@ using EvdeFen.Sql;
 namespace FacebookConnector
 {
 	/// <summary>The layers of the data access chain above OAuthConnection and MetadataConnection (ConnectorConfiguration.CreateDataAccess): each passes requests to the layer below.</summary>
+	/// <summary>Binds the command's parameters into the statement (by name; calls and EXEC by position) before the layer below reads it.</summary>
 	internal class vm : ProxyIDataAccess
 	{
 		public vm(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
+		{
+			SqlParser query = sqlQuery.GetQuery();
+			if (query != null && query.GetStatement() != null && parameters != null)
+			{
+				bool byPosition = query.GetCallable() != null || query.GetExec() != null;
+				int position = 0;
+				foreach (SqlValueExpression marker in query.GetStatement().GetParameterList())
+				{
+					QueryParameter bound = null;
+					if (byPosition)
+					{
+						bound = position < parameters.Count ? parameters.Get(position) : null;
+						position++;
+					}
+					else
+					{
+						foreach (QueryParameter p in parameters)
+						{
+							if (string.Equals(p.GetName().TrimStart('@', ':'), (marker.GetParameterName() ?? "").TrimStart('@', ':'), StringComparison.OrdinalIgnoreCase))
+							{
+								bound = p;
+							}
+						}
+					}
+					if (bound == null)
+					{
+						throw MessageFormatter.ti("EvdeFenStatement", "Unable to bind the parameter: {0}.", marker.GetParameterName());
+					}
+					marker.UpdateValue(new SqlValue(bound.GetDataType(), bound.GetOriginalValue()));
+				}
+			}
+			return base.ExecuteQuery(sqlQuery, parameters, behavior);
+		}
 	}
 
 	internal class EnhancedSqlMarker : ProxyIDataAccess
