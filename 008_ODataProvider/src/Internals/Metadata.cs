@@ -1,0 +1,93 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	/// <summary>What a table listing asks for: A the tables, V the views.</summary>
+	internal enum mr
+	{
+		A,
+		V
+	}
+
+	/// <summary>An error a data access raises for a metadata call it does not serve (the connection then falls back).</summary>
+	internal class fA : Exception
+	{
+		public fA(string message) : base(message) { }
+	}
+
+	/// <summary>A list of foreign keys.</summary>
+	internal sealed class UI
+	{
+		private readonly List<ForeignKeyInfo> keys = new List<ForeignKeyInfo>();
+
+		/// <summary>Adds a key.</summary>
+		public void Y(ForeignKeyInfo key) { this.keys.Add(key); }
+
+		/// <summary>Adds the keys.</summary>
+		public void m(ForeignKeyInfo[] items) { if (items != null) this.keys.AddRange(items); }
+
+		/// <summary>The keys as an array.</summary>
+		public ForeignKeyInfo[] m() { return this.keys.ToArray(); }
+	}
+
+	/// <summary>The indexes of tables (one entry per index column), filtered by restrictions like the other metadata lists.</summary>
+	internal sealed class IndexCollection : ObjectListBase<IndexInfo>
+	{
+		public IndexCollection() : base(null) { }
+
+		public IndexCollection(IndexInfo[] indexes) : base(indexes) { }
+
+		/// <summary>The index entry at the position.</summary>
+		public IndexInfo V(int index) { return this.h(index); }
+
+		/// <summary>Adds an index entry.</summary>
+		public void Y(IndexInfo index) { this.Add(index); }
+
+		/// <summary>The entries as an array.</summary>
+		public IndexInfo[] c() { return this.g.O(); }
+
+		/// <summary>Keeps only the entries of primary keys.</summary>
+		public void G() { this.g.RemoveAll(delegate (IndexInfo index) { return !index.GetIsprimary(); }); }
+
+		/// <summary>Keeps only the entries whose property matches the pattern (kind 5: a LIKE pattern).</summary>
+		public void s(int kind, string pattern, string propertyName)
+		{
+			IndexInfo[] kept = this.Filter(kind, pattern, propertyName);
+			this.g.Clear();
+			this.g.AddRange(kept);
+		}
+
+		/// <summary>The position of the entry of the column in the table, -1 when there is none.</summary>
+		public int r(string catalog, string schema, string table, string column)
+		{
+			for (int i = 0; i < this.g.Count; i++)
+			{
+				IndexInfo index = this.g[i];
+				if (StringHelper.sN(index.GetCatalogName() ?? "", catalog ?? "") && StringHelper.sN(index.GetSchemaName() ?? "", schema ?? "")
+					&& StringHelper.sN(index.GetTableName(), table) && StringHelper.sN(index.GetColumnName(), column)) return i;
+			}
+			return -1;
+		}
+
+		protected internal override string GetKey(IndexInfo item) { return item.GetIndexName(); }
+
+		protected internal override string GetFieldValue(IndexInfo item, string propertyName)
+		{
+			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.sN(propertyName, "TableName")) return item.GetTableName();
+			if (StringHelper.sN(propertyName, "ColumnName")) return item.GetColumnName();
+			return item.GetIndexName();
+		}
+	}
+
+	/// <summary>The key columns of a table (its primary keys and the columns that reference others).</summary>
+	internal sealed class ColumnSetMarker : ObjectListBase<ColumnInfo>
+	{
+		public ColumnSetMarker(ColumnInfo[] columns) : base(columns) { }
+
+		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
+	}
+}
