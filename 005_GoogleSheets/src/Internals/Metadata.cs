@@ -115,3 +115,72 @@ namespace GoogleSheets {
 		}
 	}
 }
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The columns of a table as the metadata gives them, in order; IsKeyAt tells whether the
+	/// column at a place is a key (the key-columns listing reads it through this view).
+	/// </summary>
+	internal class ColumnSetFilter {
+		protected readonly System.Collections.Generic.List<ColumnInfo> columns = new System.Collections.Generic.List<ColumnInfo>();
+
+		public bool IsKeyAt(int index) { return columns[index].GetIsKey(); }
+	}
+
+	/// <summary>
+	/// The column set of a table (SqlApiHelpers.GetColumnSet, the operations' dbg, the metadata's
+	/// sys_* tables): the columns in order, found by place (W, GetColumn), by name (R, which fails
+	/// for an unknown name, IndexOf, C), added to (B, Add), counted (A, Count), tested for none (y),
+	/// narrowed to the columns whose SchemaName, TableName or ColumnName fits a pattern (ApplyFilter).
+	/// </summary>
+	internal class TableInfo2 : ColumnSetFilter {
+		public TableInfo2() { }
+
+		public TableInfo2(ColumnInfo[] infos) {
+			if (infos != null) columns.AddRange(infos);
+		}
+
+		public int A() { return columns.Count; }
+		public int Count() { return columns.Count; }
+		public bool y() { return columns.Count == 0; }
+		public ColumnInfo W(int index) { return columns[index]; }
+		public ColumnInfo GetColumn(int index) { return columns[index]; }
+		public string GetColumnName(int index) { return columns[index].GetColumnName(); }
+		/// <summary>The table name of the column at a place.</summary>
+		public string n(int index) { return columns.Count > index ? columns[index].GetTableName() : null; }
+		public void B(ColumnInfo column) { columns.Add(column); }
+		public void Add(ColumnInfo column) { columns.Add(column); }
+		public ColumnInfo[] R() { return columns.ToArray(); }
+		public ColumnInfo[] ToArray() { return columns.ToArray(); }
+
+		/// <summary>The place of the column with a name or alias, or -1.</summary>
+		public int IndexOf(string name, string alias) {
+			for (int i = 0; i < columns.Count; i++) {
+				if (ErrorContext.YP(columns[i].GetColumnName(), name) || (alias != null && ErrorContext.YP(columns[i].GetColumnName(), alias))) return i;
+			}
+			return -1;
+		}
+
+		public bool C(string name, string alias) { return IndexOf(name, alias) >= 0; }
+
+		/// <summary>The column with a name; an unknown name fails.</summary>
+		public ColumnInfo R(string name) {
+			int index = IndexOf(name, null);
+			if (index < 0) throw new ApiException("SQLParser", "Unrecognized column [" + name + "].");
+			return columns[index];
+		}
+
+		/// <summary>
+		/// Keeps the columns whose SchemaName, TableName or ColumnName fits the pattern: '%' and '_'
+		/// as in LIKE, any case (kind 5, the only one callers pass).
+		/// </summary>
+		public void ApplyFilter(int kind, string pattern, string property) {
+			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$",
+				System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
+			columns.RemoveAll(delegate(ColumnInfo column) {
+				string value = ErrorContext.YP(property, "SchemaName") ? column.GetSchemaName() : ErrorContext.YP(property, "TableName") ? column.GetTableName() : column.GetColumnName();
+				return value == null || !like.IsMatch(value);
+			});
+		}
+	}
+}
