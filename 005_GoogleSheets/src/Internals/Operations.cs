@@ -46,4 +46,19 @@ namespace GoogleSheets {
 		bool HasFooter();
 		void ProcessRow(JsonWriter row);
 	}
+
+	/// <summary>
+	/// An operation that names itself: its implementers give GetTag or GetDescription, or neither,
+	/// so it names no member.
+	/// </summary>
+	internal interface IDescribed {
+	}
+
+	/// <summary>
+	/// What splits or rewrites one query into several before it runs: SheetsQuerySlicer (the
+	/// DbOptions.QuerySlicer, SliceQuery) and InClauseRewriter (RewriteQuery) each give their own
+	/// entry point.
+	/// </summary>
+	internal abstract class QueryRewriterBase {
+	}
 }

@@ -56,6 +56,9 @@ namespace GoogleSheets {
 			return Ys(value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture), defaultValue);
 		}
 
+		/// <summary>The bytes of a text in an encoding (KL) and the text of bytes in one (h).</summary>
+		public static byte[] KL(string text, string encoding) { return System.Text.Encoding.GetEncoding(encoding).GetBytes(text ?? ""); }
+		public static string h(byte[] bytes, int offset, int count, string encoding) { return System.Text.Encoding.GetEncoding(encoding).GetString(bytes, offset, count); }
 		public static string fP(int value) { return value.ToString(CultureInfo.InvariantCulture); }
 		public static string fP(long value) { return value.ToString(CultureInfo.InvariantCulture); }
 		public static string fx(bool value) { return value ? "true" : "false"; }
@@ -234,5 +237,11 @@ namespace GoogleSheets {
 
 		public string GetCode() { return code; }
 		public string s() { return Message; }
+	}
+
+	/// <summary>Array copying (S, as Array.Copy, overlapping ranges included) and the clock in milliseconds (t).</summary>
+	internal static class ArrayHelpers {
+		public static void S(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
+		public static long t() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 }

@@ -1,0 +1,51 @@
+using System;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The base of the writers an HTTP response is handed to (ResponseWriter, AggregateDataHandler,
+	/// CsvDataHandler, ...): the response handler makes one for the request (Request), calls
+	/// Initialize, Attach with its listener, PostInitialize and CreateReader, then hands over the
+	/// response headers (ProcessHeader) and the body text (WriteChars) and ends with Finish.
+	/// LoadOpSettings reads the paths the response is read at from the request's settings item:
+	/// the repeat and sub-repeat elements, the element map (path to column name) and the aggregate
+	/// map; CreateReader makes the reader of the error responses (Reader) from the error paths.
+	/// </summary>
+	internal abstract class OutputWriter {
+		protected internal IRequestContext Request;
+		protected internal object Reader;
+		protected internal int Mode;
+		protected internal ExpressionList<string> RepeatElements = new ExpressionList<string>();
+		protected internal ExpressionList<string> SubRepeatElements = new ExpressionList<string>();
+		protected internal JsonObjectMap ElementMap = new JsonObjectMap();
+		protected internal JsonObjectMap AggregateMap = new JsonObjectMap();
+
+		protected OutputWriter() { }
+
+		protected OutputWriter(IRequestContext request) { Request = request; }
+
+		public abstract void ProcessHeader(string header);
+		public abstract void Initialize(IRequestContext request);
+		public abstract void Attach(object listener);
+		public abstract void PostInitialize();
+		public abstract void WriteChars(char[] text, int offset, int count);
+		public abstract void Finish();
+
+		public virtual void CreateReader() {
+			Reader = new ErrorResponseParser(Request);
+		}
+
+		protected internal void LoadOpSettings(IRequestContext request) {
+			if (Request == null) Request = request;
+			RequestSettings settings = new RequestSettings();
+			settings.LoadSettings(request.lG());
+			RepeatElements.AddRange(settings.GetRepeatElements());
+			SubRepeatElements.AddRange(settings.GetSubRepeatElements());
+			Copy(settings.GetElementPaths(), ElementMap);
+			Copy(settings.GetAggregatePaths(), AggregateMap);
+		}
+
+		private static void Copy(KeyIndexMap<string, string> paths, JsonObjectMap map) {
+			foreach (System.Collections.Generic.KeyValuePair<string, string> path in paths) map.p(path.Key, path.Value);
+		}
+	}
+}
