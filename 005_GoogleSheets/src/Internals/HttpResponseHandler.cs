@@ -1,0 +1,120 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Net.Security;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+
+namespace GoogleSheets {
+	/// <summary>Takes each row a response reader has made in a context (JsonStreamBase.R registers it).</summary>
+	internal interface IWarningListener {
+		void xV(IRequestContext context);
+	}
+
+	/// <summary>A response handler that takes the rows of a response one by one (the writers' Attach looks for it).</summary>
+	internal interface IPagingHandler {
+	}
+
+	/// <summary>
+	/// Runs one HTTP request of an operation and turns its response into rows (ResultStep): the
+	/// request is the input item of the context (url, requesttype, postdata, authtoken, the proxy
+	/// and SSLServerCert settings, the paths the response is read at). The writer that CreateWriter
+	/// gives reads the body; each row it makes goes through the steps added with L in order (a step
+	/// that has rows takes the row; one that then has a footer keeps the row back, as the header
+	/// row and empty rows are) and is pushed. An error status throws the error the error reader
+	/// found in the body, or the status.
+	/// </summary>
+	internal abstract class HttpResponseHandler : IApiMethod, IWarningListener, IPagingHandler {
+		protected internal IRequestContext Request;
+		private readonly ExpressionList<IValueWriter> steps = new ExpressionList<IValueWriter>();
+
+		public abstract OutputWriter CreateWriter();
+
+		/// <summary>Adds a step the rows go through.</summary>
+		public void L(IValueWriter step) { steps.Add(step); }
+
+		public void Execute(IRequestContext context) {
+			Request = context;
+			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
+			OutputWriter writer = CreateWriter();
+			writer.Initialize(context);
+			writer.Attach(this);
+			writer.PostInitialize();
+			writer.CreateReader();
+
+			HttpWebResponse response = Send(context);
+			int status = (int)response.StatusCode;
+			try {
+				using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8)) {
+					char[] buffer = new char[8192];
+					int n;
+					while ((n = reader.Read(buffer, 0, buffer.Length)) > 0) writer.WriteChars(buffer, 0, n);
+				}
+			} finally {
+				response.Close();
+			}
+			if (status >= 400) {
+				ErrorResponseParser errors = writer.Reader as ErrorResponseParser;
+				ApiException error = errors == null ? null : errors.BuildResult();
+				throw error ?? new ApiException(status.ToString(), "[" + status + "] " + response.StatusDescription);
+			}
+			writer.Finish();
+		}
+
+		/// <summary>A row the reader made in the context's output row: the steps shape it, then it is pushed.</summary>
+		public void xV(IRequestContext context) {
+			JsonWriter row = context.lM();
+			for (int i = 0; i < steps.GetCount(); i++) {
+				IValueWriter step = steps.ItemAt(i);
+				step.OnRow(row);
+				if (!step.HasRows()) continue;
+				step.ProcessRow(row);
+				if (step.HasFooter()) {
+					row.bc(new System.Collections.ArrayList());
+					row.HZ(new JsonObjectMap());
+					return;
+				}
+			}
+			context.le();
+		}
+
+		private static HttpWebResponse Send(IRequestContext context) {
+			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.HY("url"));
+			request.Method = ErrorContext.YI(context.HY("requesttype"), "GET").ToUpperInvariant();
+			int timeout = ErrorContext.YD(context.HY("Timeout"), 0);
+			if (timeout > 0) request.Timeout = timeout * 1000;
+			if (!ErrorContext.fY(context.HY("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.HY("authtoken");
+			if (!ErrorContext.fY(context.HY("ProxyServer"))) {
+				WebProxy proxy = new WebProxy(context.HY("ProxyServer"), ErrorContext.YD(context.HY("ProxyPort"), 80));
+				if (!ErrorContext.fY(context.HY("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.HY("ProxyUser"), context.HY("ProxyPassword"));
+				request.Proxy = proxy;
+			}
+			string serverCert = context.HY("SSLServerCert");
+			request.ServerCertificateValidationCallback = delegate(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors) {
+				return errors == SslPolicyErrors.None || AcceptsCertificate(serverCert, certificate);
+			};
+			string body = context.HY("postdata");
+			if (!ErrorContext.fY(body) || request.Method == "POST" || request.Method == "PUT" || request.Method == "PATCH") {
+				byte[] bytes = Encoding.UTF8.GetBytes(body ?? "");
+				request.ContentType = ErrorContext.YI(context.HY("contenttype"), "application/json");
+				request.ContentLength = bytes.Length;
+				using (Stream stream = request.GetRequestStream()) stream.Write(bytes, 0, bytes.Length);
+			}
+			try {
+				return (HttpWebResponse)request.GetResponse();
+			} catch (WebException e) {
+				HttpWebResponse response = e.Response as HttpWebResponse;
+				if (response == null) throw new ApiException("HTTP", e.Message, e);
+				return response;
+			}
+		}
+
+		/// <summary>SSLServerCert accepts a certificate: "*" any, else the one whose thumbprint it names.</summary>
+		private static bool AcceptsCertificate(string setting, X509Certificate certificate) {
+			if (ErrorContext.fY(setting) || certificate == null) return false;
+			if (setting.Trim() == "*") return true;
+			string wanted = setting.Replace(" ", "").Replace(":", "");
+			return ErrorContext.YP(new X509Certificate2(certificate).Thumbprint, wanted);
+		}
+	}
+}
