@@ -17,6 +17,11 @@ namespace Facebook.Tests
     {
         private static IResultSet Select(LocalGraphServer server, string id)
         {
+            return Select(server, "SELECT * FROM Pages WHERE ID=@ID", id);
+        }
+
+        private static IResultSet Select(LocalGraphServer server, string sql, string id)
+        {
             ConnectionProperties settings = new ConnectionProperties();
             settings.Set("OAuthAccessToken", "page-token");
             settings.Set("Version", "2.12");
@@ -26,9 +31,10 @@ namespace Facebook.Tests
             ConnectionSession session = new DefaultProviderConnection("test");
             session.Configure(settings);
             session.Open();
-            AdoStatement statement = new System.Data.CData.Facebook.StatementFactory().CreateStatement(session, 1, "SELECT * FROM Pages WHERE ID=@ID");
+            AdoStatement statement = new System.Data.CData.Facebook.StatementFactory().CreateStatement(session, 1, sql);
             QueryParameterCollection parameters = new QueryParameterCollection();
-            parameters.Add(new QueryParameter("@ID", id));
+            if (id != null)
+                parameters.Add(new QueryParameter("@ID", id));
             return statement.GetResultSet(parameters);
         }
 
@@ -86,6 +92,26 @@ namespace Facebook.Tests
                 Assert.Equal(56, row["Checkins"]);
                 Assert.Equal(78, row["TalkingAboutCount"]);
                 Assert.Equal(90, row["WereHereCount"]);
+            }
+        }
+    
+        [Fact]
+        public void ManagedPagesFollowTheNextPageLink()
+        {
+            // Without an ID the pages the account manages are listed; paging.next is followed as
+            // the server gives it until a page has none.
+            using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("after=P2")
+                ? "{\"data\":[{\"id\":\"3\",\"name\":\"Third\"}]}"
+                : "{\"data\":[{\"id\":\"1\",\"name\":\"First\"},{\"id\":\"2\",\"name\":\"Second\"}],\"paging\":{\"next\":\"https://graph.facebook.com/v2.12/me/accounts?after=P2\"}}"))
+            {
+                IResultSet result = Select(server, "SELECT * FROM Pages", null);
+                System.Collections.Generic.List<string> names = new System.Collections.Generic.List<string>();
+                int name = Array.FindIndex(result.GetMetadata(), c => c.GetColumnName() == "Name");
+                while (result.Next())
+                    names.Add((string)result.GetValue(name));
+                Assert.Equal(new[] { "First", "Second", "Third" }, names);
+                Assert.Equal(2, server.Requests.Count);
+                Assert.StartsWith("/v2.12/me/accounts?", server.Requests[0].Target);
             }
         }
     }

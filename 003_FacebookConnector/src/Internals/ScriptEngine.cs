@@ -757,11 +757,13 @@ namespace FacebookConnector
 				IDataRequest data = owner.CreateDataRequest(pageContext, target, input);
 				data.Run();
 				ResultList<IParameterBag> pageRows = data.ea();
+				string given = next;
 				next = null;
 				foreach (IParameterBag row in pageRows)
 				{
+					// The run's own input comes back on its rows; only a new token is a next page.
 					string token = row.wf("rows@next");
-					if (!Strings.vN(token))
+					if (!Strings.vN(token) && token != given)
 					{
 						next = token;
 					}
