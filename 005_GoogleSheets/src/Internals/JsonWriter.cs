@@ -51,6 +51,14 @@ namespace GoogleSheets {
 			return value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture);
 		}
 
+		/// <summary>The value at a position as text (the first one of a list); null past the end.</summary>
+		public string Hr(int index) {
+			object value = index >= 0 && index < values.Count ? values[index] : null;
+			ObjectList list = value as ObjectList;
+			if (list != null) value = list.Count > 0 ? list[0] : null;
+			return value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture);
+		}
+
 		/// <summary>Sets the value of a name; "name#" appends the value to the list of that name.</summary>
 		public void YT(string name, string value) {
 			if (name != null && name.EndsWith("#")) {
