@@ -31,11 +31,11 @@ namespace GoogleSheets
             // it is the number of records.
             if (!(this.defaultToOne && this.records.GetCount() == 0))
             {
-                this.WriteAffectedRows(a, this.records.GetCount());
+                RecordSetExecutor.WriteAffectedRows(a, this.records.GetCount());
             }
             else
             {
-                this.WriteAffectedRows(a, 1);
+                RecordSetExecutor.WriteAffectedRows(a, 1);
             }
             // The affected-row count is written before the records, so it always comes first in
             // the output.

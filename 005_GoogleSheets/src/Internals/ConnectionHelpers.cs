@@ -1,0 +1,37 @@
+using System;
+using System.Globalization;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// Helpers the operations share: CopyParameters copies every name and value (lists as lists)
+	/// of one item into another; WriteColumnInfo writes a column's definition as an output row in
+	/// the form the column metadata rows take (ColumnName, TableName, Ordinal, DataTypeName, ...).
+	/// </summary>
+	internal static partial class ConnectionHelpers {
+		public static void CopyParameters(JsonWriter from, JsonWriter to) {
+			foreach (string name in from.HP()) {
+				int count = from.HG(name);
+				ObjectList list = from.HY()[(int)from.Ha().O(name)] as ObjectList;
+				if (list == null) {
+					to.YT(name, from.Hr(name));
+					continue;
+				}
+				for (int i = 0; i < count; i++) to.YT(name + "#", from.Yk(name, i));
+			}
+		}
+
+		public static void WriteColumnInfo(IRequestContext context, EvdeFen.Sql.ColumnInfo column) {
+			context.lM().HJ(null);
+			context.ar("ColumnName", column.GetColumnName());
+			context.ar("TableName", column.GetTableName());
+			context.ar("Ordinal", column.GetOrdinal().ToString(CultureInfo.InvariantCulture));
+			context.ar("DataType", column.GetDataType().ToString(CultureInfo.InvariantCulture));
+			context.ar("DataTypeName", column.GetDataTypeName());
+			if (column.GetColumnSize() > -1) context.ar("Length", column.GetColumnSize().ToString(CultureInfo.InvariantCulture));
+			context.ar("IsKey", column.GetIsKey() ? "true" : "false");
+			context.ar("IsReadOnly", column.GetIsReadonly() ? "true" : "false");
+			context.ar("Description", column.GetDescription());
+			context.le();
+		}
+	}
+}
