@@ -2107,7 +2107,7 @@ namespace GoogleSheets
 				}
 			}
 		}
-		public static void ReleaseConnectionEntries(IRequestContext context, KeyIndexMap<string, ApiValueList> entries, object syncRoot, bool notify)
+		public static void ReleaseConnectionEntries(IRequestContext context, KeyIndexMap<string, JsonWriter> entries, object syncRoot, bool notify)
 		{
 			IDataConnection dataConnection = (IDataConnection)context.Hb("connection");
 			string text = dataConnection.GetConnectionProperty("_userconnection");
@@ -2240,7 +2240,7 @@ namespace GoogleSheets
 			for (int i = 0; i < results.m(); i++)
 			{
 				JsonWriter result = results.K(i);
-				ApiValueList row = context.lo();
+				JsonWriter row = context.lo();
 				row.YT("ErrorMessage", result.Hr("ErrorMessage"));
 				row.YT("ErrorStatusCode", result.Hr("ErrorStatusCode"));
 				row.YT("ErrorDescription", result.Hr("ErrorDescription"));

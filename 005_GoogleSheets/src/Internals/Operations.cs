@@ -7,7 +7,7 @@ namespace GoogleSheets {
 	/// output rows it pushes (ar sets a value of the current output row, le pushes it), named
 	/// objects of the run (Hb, ae), the log (aG) and the running of other operations on an item (xV
 	/// with a listener for the rows, ao collecting the rows, aM ignoring them, xN collecting them
-	/// with a listener).
+	/// with a listener, aZ giving its rows one at a time while it runs).
 	/// </summary>
 	internal interface IRequestContext {
 		string HY(string name);
@@ -24,6 +24,7 @@ namespace GoogleSheets {
 		JsonWriter[] ao(IApiMethod operation, JsonWriter item);
 		void aM(IApiMethod operation, JsonWriter item);
 		JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener);
+		RowIterator aZ(IApiMethod operation, JsonWriter item);
 	}
 
 	/// <summary>An operation: it runs in a request context.</summary>

@@ -61,5 +61,6 @@ namespace GoogleSheets {
 		public JsonWriter[] ao(IApiMethod operation, JsonWriter item) { return Run(operation, item, null).GetRows(); }
 		public void aM(IApiMethod operation, JsonWriter item) { Run(operation, item, null); }
 		public JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener) { return Run(operation, item, listener).GetRows(); }
+		public RowIterator aZ(IApiMethod operation, JsonWriter item) { return new RowIterator(delegate(object rowListener) { Run(operation, item, rowListener); }); }
 	}
 }

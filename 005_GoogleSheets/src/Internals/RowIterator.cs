@@ -1,0 +1,78 @@
+using System;
+using System.Collections;
+using System.Collections.Concurrent;
+using System.Threading;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The rows of an operation read one at a time while it runs (IRequestContext.aZ): bV sets how
+	/// many seconds to wait for a row, ba how many rows may wait in the buffer, bY how many
+	/// background threads run the operation (0 runs it at once, in the caller's thread). HV starts
+	/// the run on its first call and tells whether another row came; bP pushes that row as the
+	/// output row of a context. A failure of the operation is thrown by HV.
+	/// </summary>
+	internal sealed class RowIterator : IRowSource {
+		private readonly Action<object> run;
+		private int timeout = 300;
+		private int capacity = 1000;
+		private int threads = 1;
+		private BlockingCollection<JsonWriter> buffer;
+		private Exception failure;
+		private JsonWriter row;
+
+		public RowIterator(Action<object> run) { this.run = run; }
+
+		public void bV(int seconds) { timeout = seconds; }
+		public void ba(int rows) { capacity = rows; }
+		public void bY(int count) { threads = count; }
+
+		public void ProcessRow(JsonWriter row) { buffer.Add(row); }
+
+		public bool HV() {
+			if (buffer == null) Start();
+			if (buffer.TryTake(out row, timeout * 1000)) return true;
+			if (failure != null) throw failure;
+			if (!buffer.IsCompleted) throw new ApiException("Timeout", "No row came within " + timeout + " seconds.");
+			return false;
+		}
+
+		public void bP(IRequestContext context) {
+			ConnectionHelpers.CopyParameters(row, context.lM());
+			context.le();
+		}
+
+		private void Start() {
+			buffer = threads > 0 ? new BlockingCollection<JsonWriter>(Math.Max(capacity, 1)) : new BlockingCollection<JsonWriter>();
+			if (threads <= 0) {
+				Produce();
+				return;
+			}
+			Thread worker = new Thread(Produce);
+			worker.IsBackground = true;
+			worker.Start();
+		}
+
+		private void Produce() {
+			try {
+				run(this);
+			} catch (Exception e) {
+				failure = e;
+			} finally {
+				buffer.CompleteAdding();
+			}
+		}
+	}
+
+	/// <summary>A read that goes on over several calls: the rows of its operation (A).</summary>
+	internal sealed class IteratorState {
+		public RowIterator A;
+	}
+
+	/// <summary>What a connection keeps between calls, by name (the run's object "StateStore"): ar reads, xJ stores.</summary>
+	internal sealed class StateStore {
+		private readonly Hashtable values = Hashtable.Synchronized(new Hashtable(StringComparer.OrdinalIgnoreCase));
+
+		public object ar(string name) { return values[name]; }
+		public void xJ(string name, object value) { values[name] = value; }
+	}
+}

@@ -1,0 +1,52 @@
+using GoogleSheets;
+using Xunit;
+
+namespace GoogleSheets.Tests {
+	/// <summary>
+	/// Rows of an operation read one at a time while it runs in the background (the iterator a
+	/// stored SELECT reads through), through a buffer smaller than the result.
+	/// </summary>
+	public class RowIteratorTests {
+		private sealed class Numbers : IApiMethod {
+			public void Execute(IRequestContext context) {
+				int count = int.Parse(context.HY("count"));
+				for (int i = 1; i <= count; i++) {
+					context.ar("n", i.ToString());
+					context.le();
+				}
+				if (context.HY("fail") != null) throw new ApiException("500", "broken");
+			}
+		}
+
+		private static RowIterator Start(RequestContext context, string count, bool fail) {
+			JsonWriter item = new JsonWriter();
+			item.YT("count", count);
+			if (fail) item.YT("fail", "true");
+			RowIterator rows = context.aZ(new Numbers(), item);
+			rows.bV(5);
+			rows.ba(1);
+			rows.bY(1);
+			return rows;
+		}
+
+		[Fact]
+		public void RowsComeInOrderThroughASmallBuffer() {
+			RequestContext context = new RequestContext(new JsonWriter());
+			RowIterator rows = Start(context, "4", false);
+			while (rows.HV()) rows.bP(context);
+			JsonWriter[] read = context.GetRows();
+			Assert.Equal(4, read.Length);
+			Assert.Equal("1", read[0].Hr("n"));
+			Assert.Equal("4", read[3].Hr("n"));
+		}
+
+		[Fact]
+		public void FailureOfTheOperationIsThrownAfterItsRows() {
+			RequestContext context = new RequestContext(new JsonWriter());
+			RowIterator rows = Start(context, "1", true);
+			Assert.True(rows.HV());
+			ApiException error = Assert.Throws<ApiException>(() => rows.HV());
+			Assert.Equal("500", error.GetCode());
+		}
+	}
+}
