@@ -1,0 +1,131 @@
+using System;
+using System.Collections.Generic;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The item the operations read and write (a request's settings, a result row): values by name,
+	/// several per name by index, with the column index map and the list of entries of the result
+	/// it belongs to, and a read-only flag. Names are kept in the order first set, case ignored.
+	/// </summary>
+	internal class BuilderState
+	{
+		private readonly List<string> names = new List<string>();
+		private readonly Dictionary<string, List<string>> values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+		private NameValueStore columnIndexes = new NameValueStore();
+		private EventQueue entries = new EventQueue();
+		private bool readOnly;
+
+		private List<string> ValuesOf(string name, bool create)
+		{
+			List<string> list;
+			if (!this.values.TryGetValue(name, out list) && create)
+			{
+				list = new List<string>();
+				this.values[name] = list;
+				this.names.Add(name);
+			}
+			return list;
+		}
+
+		/// <summary>The (first) value under the name, or null.</summary>
+		public string Dk(string name)
+		{
+			List<string> list = this.ValuesOf(name, false);
+			return list == null || list.Count == 0 ? null : list[0];
+		}
+
+		/// <summary>The value under the name at the index, or null.</summary>
+		public string AC(string name, int index)
+		{
+			List<string> list = this.ValuesOf(name, false);
+			return list == null || index < 0 || index >= list.Count ? null : list[index];
+		}
+
+		/// <summary>How many values stand under the name.</summary>
+		public int DM(string name)
+		{
+			List<string> list = this.ValuesOf(name, false);
+			return list == null ? 0 : list.Count;
+		}
+
+		/// <summary>Sets the value under the name (in place of any there).</summary>
+		public void AI(string name, string value)
+		{
+			List<string> list = this.ValuesOf(name, true);
+			list.Clear();
+			list.Add(value);
+		}
+
+		/// <summary>Sets the value under the name at the index (the values before it made empty as needed).</summary>
+		public void UH(string name, string value, int index)
+		{
+			List<string> list = this.ValuesOf(name, true);
+			while (list.Count <= index) list.Add(null);
+			list[index] = value;
+		}
+
+		/// <summary>Adds a value under the name.</summary>
+		public void AH(string name, string value) { this.ValuesOf(name, true).Add(value); }
+
+		/// <summary>Sets the values under the name from the list.</summary>
+		public void AQ(string name, EventQueue list)
+		{
+			List<string> target = this.ValuesOf(name, true);
+			target.Clear();
+			foreach (object value in list) target.Add(value == null ? null : value.ToString());
+		}
+
+		/// <summary>Removes the name and its values; "*" removes all.</summary>
+		public void Dy(string name)
+		{
+			if (name == "*")
+			{
+				this.names.Clear();
+				this.values.Clear();
+				return;
+			}
+			if (this.values.Remove(name)) this.names.RemoveAll(delegate (string n) { return string.Equals(n, name, StringComparison.OrdinalIgnoreCase); });
+		}
+
+		/// <summary>The names, in the order first set.</summary>
+		public string[] Dw() { return this.names.ToArray(); }
+
+		/// <summary>The values under the name; for "*" the names.</summary>
+		public string[] Do(string name)
+		{
+			if (name == "*") return this.Dw();
+			List<string> list = this.ValuesOf(name, false);
+			return list == null ? new string[0] : list.ToArray();
+		}
+
+		/// <summary>Takes the names and values of another item (in addition to its own).</summary>
+		public void DR(BuilderState other)
+		{
+			foreach (string name in other.names)
+			{
+				List<string> list = this.ValuesOf(name, true);
+				list.Clear();
+				list.AddRange(other.values[name]);
+			}
+		}
+
+		/// <summary>The column index map.</summary>
+		public NameValueStore DU() { return this.columnIndexes; }
+
+		/// <summary>Sets the column index map.</summary>
+		public void Dp(NameValueStore indexes) { this.columnIndexes = indexes; }
+
+		/// <summary>The entries of the result.</summary>
+		public EventQueue Dg() { return this.entries; }
+
+		/// <summary>Sets the entries of the result.</summary>
+		public void Dz(EventQueue list) { this.entries = list; }
+
+		/// <summary>Sets the read-only flag.</summary>
+		public void DB(bool value) { this.readOnly = value; }
+
+		/// <summary>The read-only flag.</summary>
+		public bool Dx() { return this.readOnly; }
+	}
+}
