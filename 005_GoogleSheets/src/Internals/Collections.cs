@@ -108,3 +108,13 @@ namespace GoogleSheets {
 		public object HQ() { return keys[index++]; }
 	}
 }
+
+namespace GoogleSheets {
+	/// <summary>Values grouped under a key (the columns of each table): NV gets a group, fw adds one.</summary>
+	public class GroupedColumnDictionary<TKey, TValue> : Dictionary<TKey, TValue> {
+		public GroupedColumnDictionary(IEqualityComparer<TKey> comparer) : base(comparer) { }
+
+		public TValue NV(TKey key) { return this[key]; }
+		public void fw(TKey key, TValue value) { Add(key, value); }
+	}
+}

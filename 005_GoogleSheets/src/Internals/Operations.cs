@@ -55,6 +55,10 @@ namespace GoogleSheets {
 	internal interface IDescribed {
 	}
 
+	/// <summary>An operation that writes rows to the service (insert, update, delete): a marker, like IDescribed.</summary>
+	internal interface IWriter {
+	}
+
 	/// <summary>
 	/// What splits or rewrites one query into several before it runs: SheetsQuerySlicer (the
 	/// DbOptions.QuerySlicer, SliceQuery) and InClauseRewriter (RewriteQuery) each give their own
