@@ -625,7 +625,7 @@ public void ClearWarnings() {
       SharePointConnectionStringBuilder connString = (SharePointConnectionStringBuilder) ConnString;
       
       if(!this.o.ContainsKey(StringHelper.GO("AuthScheme"))) {
-        this.o.s(StringHelper.GO("AuthScheme"), ((SharePointAuthSchemes) connString.AuthScheme).ToString());
+        this.o.s(StringHelper.GO("AuthScheme"), connString.AuthScheme.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("AutoCache"))) {
         this.o.s(StringHelper.GO("AutoCache"), ((System.Boolean) connString.AutoCache).ToString());
@@ -643,19 +643,19 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("CacheProvider"), ((System.String) connString.CacheProvider).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("CacheTolerance"))) {
-        this.o.s(StringHelper.GO("CacheTolerance"), ((System.Int32) connString.CacheTolerance).ToString());
+        this.o.s(StringHelper.GO("CacheTolerance"), connString.CacheTolerance.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("CalculatedDataType"))) {
-        this.o.s(StringHelper.GO("CalculatedDataType"), ((SharePointCalculatedDataTypes) connString.CalculatedDataType).ToString());
+        this.o.s(StringHelper.GO("CalculatedDataType"), connString.CalculatedDataType.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("CallbackURL"))) {
         this.o.s(StringHelper.GO("CallbackURL"), ((System.String) connString.CallbackURL).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ConnectionLifeTime"))) {
-        this.o.s(StringHelper.GO("ConnectionLifeTime"), ((System.Int32) connString.ConnectionLifeTime).ToString());
+        this.o.s(StringHelper.GO("ConnectionLifeTime"), connString.ConnectionLifeTime.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ContinueOnError"))) {
-        this.o.s(StringHelper.GO("ContinueOnError"), ((SharePointContinueOnErrors) connString.ContinueOnError).ToString());
+        this.o.s(StringHelper.GO("ContinueOnError"), connString.ContinueOnError.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("CreateIDColumns"))) {
         this.o.s(StringHelper.GO("CreateIDColumns"), ((System.Boolean) connString.CreateIDColumns).ToString());
@@ -664,22 +664,22 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("FirewallPassword"), ((System.String) connString.FirewallPassword).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("FirewallPort"))) {
-        this.o.s(StringHelper.GO("FirewallPort"), ((System.Int32) connString.FirewallPort).ToString());
+        this.o.s(StringHelper.GO("FirewallPort"), connString.FirewallPort.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("FirewallServer"))) {
         this.o.s(StringHelper.GO("FirewallServer"), ((System.String) connString.FirewallServer).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("FirewallType"))) {
-        this.o.s(StringHelper.GO("FirewallType"), ((SharePointFirewallTypes) connString.FirewallType).ToString());
+        this.o.s(StringHelper.GO("FirewallType"), connString.FirewallType.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("FirewallUser"))) {
         this.o.s(StringHelper.GO("FirewallUser"), ((System.String) connString.FirewallUser).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("FolderOption"))) {
-        this.o.s(StringHelper.GO("FolderOption"), ((SharePointFolderOptions) connString.FolderOption).ToString());
+        this.o.s(StringHelper.GO("FolderOption"), connString.FolderOption.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("InitiateOAuth"))) {
-        this.o.s(StringHelper.GO("InitiateOAuth"), ((SharePointInitiates) connString.InitiateOAuth).ToString());
+        this.o.s(StringHelper.GO("InitiateOAuth"), connString.InitiateOAuth.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("KerberosKDC"))) {
         this.o.s(StringHelper.GO("KerberosKDC"), ((System.String) connString.KerberosKDC).ToString());
@@ -697,13 +697,13 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("Logfile"), ((System.String) connString.Logfile).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("MaxLogFileCount"))) {
-        this.o.s(StringHelper.GO("MaxLogFileCount"), ((System.Int32) connString.MaxLogFileCount).ToString());
+        this.o.s(StringHelper.GO("MaxLogFileCount"), connString.MaxLogFileCount.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("MaxLogFileSize"))) {
         this.o.s(StringHelper.GO("MaxLogFileSize"), ((System.String) connString.MaxLogFileSize).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("MaxRows"))) {
-        this.o.s(StringHelper.GO("MaxRows"), ((System.Int32) connString.MaxRows).ToString());
+        this.o.s(StringHelper.GO("MaxRows"), connString.MaxRows.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("OAuthAccessToken"))) {
         this.o.s(StringHelper.GO("OAuthAccessToken"), ((System.String) connString.OAuthAccessToken).ToString());
@@ -727,25 +727,25 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("Other"), ((System.String) connString.Other).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("PageSize"))) {
-        this.o.s(StringHelper.GO("PageSize"), ((System.Int32) connString.PageSize).ToString());
+        this.o.s(StringHelper.GO("PageSize"), connString.PageSize.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("Password"))) {
         this.o.s(StringHelper.GO("Password"), ((System.String) connString.Password).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("PoolIdleTimeout"))) {
-        this.o.s(StringHelper.GO("PoolIdleTimeout"), ((System.Int32) connString.PoolIdleTimeout).ToString());
+        this.o.s(StringHelper.GO("PoolIdleTimeout"), connString.PoolIdleTimeout.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("PoolMaxSize"))) {
-        this.o.s(StringHelper.GO("PoolMaxSize"), ((System.Int32) connString.PoolMaxSize).ToString());
+        this.o.s(StringHelper.GO("PoolMaxSize"), connString.PoolMaxSize.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("PoolMinSize"))) {
-        this.o.s(StringHelper.GO("PoolMinSize"), ((System.Int32) connString.PoolMinSize).ToString());
+        this.o.s(StringHelper.GO("PoolMinSize"), connString.PoolMinSize.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("PoolWaitTime"))) {
-        this.o.s(StringHelper.GO("PoolWaitTime"), ((System.Int32) connString.PoolWaitTime).ToString());
+        this.o.s(StringHelper.GO("PoolWaitTime"), connString.PoolWaitTime.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxyAuthScheme"))) {
-        this.o.s(StringHelper.GO("ProxyAuthScheme"), ((SharePointProxyAuthSchemes) connString.ProxyAuthScheme).ToString());
+        this.o.s(StringHelper.GO("ProxyAuthScheme"), connString.ProxyAuthScheme.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxyAutoDetect"))) {
         this.o.s(StringHelper.GO("ProxyAutoDetect"), ((System.Boolean) connString.ProxyAutoDetect).ToString());
@@ -757,13 +757,13 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("ProxyPassword"), ((System.String) connString.ProxyPassword).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxyPort"))) {
-        this.o.s(StringHelper.GO("ProxyPort"), ((System.Int32) connString.ProxyPort).ToString());
+        this.o.s(StringHelper.GO("ProxyPort"), connString.ProxyPort.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxyServer"))) {
         this.o.s(StringHelper.GO("ProxyServer"), ((System.String) connString.ProxyServer).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxySSLType"))) {
-        this.o.s(StringHelper.GO("ProxySSLType"), ((SharePointProxySSLTypes) connString.ProxySSLType).ToString());
+        this.o.s(StringHelper.GO("ProxySSLType"), connString.ProxySSLType.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ProxyUser"))) {
         this.o.s(StringHelper.GO("ProxyUser"), ((System.String) connString.ProxyUser).ToString());
@@ -781,7 +781,7 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("Schema"), ((System.String) connString.Schema).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("SharePointEdition"))) {
-        this.o.s(StringHelper.GO("SharePointEdition"), ((SharePointSharePointEditions) connString.SharePointEdition).ToString());
+        this.o.s(StringHelper.GO("SharePointEdition"), connString.SharePointEdition.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("ShowHiddenColumns"))) {
         this.o.s(StringHelper.GO("ShowHiddenColumns"), ((System.Boolean) connString.ShowHiddenColumns).ToString());
@@ -820,7 +820,7 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("Tables"), ((System.String) connString.Tables).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("Timeout"))) {
-        this.o.s(StringHelper.GO("Timeout"), ((System.Int32) connString.Timeout).ToString());
+        this.o.s(StringHelper.GO("Timeout"), connString.Timeout.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("URL"))) {
         this.o.s(StringHelper.GO("URL"), ((System.String) connString.URL).ToString());
@@ -841,7 +841,7 @@ public void ClearWarnings() {
         this.o.s(StringHelper.GO("UseSSO"), ((System.Boolean) connString.UseSSO).ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("Verbosity"))) {
-        this.o.s(StringHelper.GO("Verbosity"), ((System.Int32) connString.Verbosity).ToString());
+        this.o.s(StringHelper.GO("Verbosity"), connString.Verbosity.ToString());
       }
       if(!this.o.ContainsKey(StringHelper.GO("Views"))) {
         this.o.s(StringHelper.GO("Views"), ((System.String) connString.Views).ToString());
