@@ -91,3 +91,36 @@ namespace ODataProvider
 		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>A connection pool's entry: the settings builder of a connection string.</summary>
+	internal sealed class ConnectionEntry
+	{
+		public System.Data.Common.DbConnectionStringBuilder bar;
+	}
+
+	/// <summary>
+	/// The connection pools by raw connection string. The provider keeps no pools (nothing adds an
+	/// entry), so no string has one and clearing has nothing to drop.
+	/// </summary>
+	internal sealed class ConnectionPoolManager
+	{
+		private static readonly ConnectionPoolManager instance = new ConnectionPoolManager();
+		private readonly Dictionary<string, ConnectionEntry> pools = new Dictionary<string, ConnectionEntry>();
+
+		/// <summary>The one manager.</summary>
+		public static ConnectionPoolManager m() { return instance; }
+
+		/// <summary>The pool entry of the connection string, or null.</summary>
+		public ConnectionEntry O(string connectionString)
+		{
+			ConnectionEntry entry;
+			lock (this.pools) return connectionString != null && this.pools.TryGetValue(connectionString, out entry) ? entry : null;
+		}
+
+		public void ClearPool(string connectionString) { lock (this.pools) if (connectionString != null) this.pools.Remove(connectionString); }
+
+		public void ClearAll() { lock (this.pools) this.pools.Clear(); }
+	}
+}

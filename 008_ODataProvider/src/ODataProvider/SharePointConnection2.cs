@@ -731,7 +731,7 @@ namespace ODataProvider
 				ILogger currentLogger = GetLogger();
 				if (currentLogger != null)
 				{
-					currentLogger.Log(level, "", "[Connection: {0}]\t{1}", instanceId, message);
+					currentLogger.Log(level, "", "[Connection: {0}]\t{1}", new string[] { instanceId, message });
 				}
 			}
 			catch (Exception)
