@@ -71,6 +71,35 @@ namespace GoogleSheets.Tests {
 		}
 
 		[Fact]
+		public void AggregateStreamGathersNestedValuesUnderTheirColumn() {
+			JsonWriter settings = new JsonWriter();
+			settings.YT("repeatelementxpath#", "/json/files");
+			settings.YT("elementpath#", "/json/files/id");
+			settings.YT("elementname#", "id");
+			settings.YT("aggregatepath#", "/json/files/tags");
+			settings.YT("aggregatename#", "tags");
+			settings.YT("aggregatepath#", "/json/files/owner");
+			settings.YT("aggregatename#", "owner");
+			ErrorContext.R(settings, new[] { "/json/error/message" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			RequestContext context = new RequestContext(settings);
+			AggregateDataHandler writer = new AggregateDataHandler(context);
+			writer.Initialize(context);
+			writer.Attach(null);
+			writer.PostInitialize();
+			writer.CreateReader();
+			string json = "{\"files\":[{\"id\":\"1\",\"tags\":[\"a\",\"b\"],\"owner\":{\"name\":\"x\"}},{\"id\":\"2\"}]}";
+			writer.WriteChars(json.ToCharArray(), 0, json.Length);
+			writer.Finish();
+
+			JsonWriter[] rows = context.GetRows();
+			Assert.Equal(2, rows.Length);
+			Assert.Equal("1", rows[0].Hr("id"));
+			Assert.Equal("[\"a\",\"b\"]", rows[0].Hr("tags"));
+			Assert.Equal("{\"name\":\"x\"}", rows[0].Hr("owner"));
+			Assert.Equal(new[] { "id" }, rows[1].HP());
+		}
+
+		[Fact]
 		public void BrokenJsonIsAnErrorWhenTheBodyEnds() {
 			Assert.Throws<ApiException>(() => Run("{\"values\": [[\"a\"]", 100, "/json/values"));
 			Assert.Throws<ApiException>(() => Run("{\"values\" [1]}", 100, "/json/values"));

@@ -175,14 +175,18 @@ namespace GoogleSheets {
 		/// <summary>A value of an open row: under its mapped column, or under its path when no map names it.</summary>
 		protected internal virtual void Emit(string e) {
 			string path = O.y(V);
-			if (akn.ContainsKey(path)) o.q(path, (string)akn.O(path), E);
-			else if (ako) o.u(path, E);
 			UH(e, true);
+			if (ako && !akn.ContainsKey(path)) o.u(path, E);
 		}
 
-		/// <summary>Keeps the first value found at path M in f, when asked to look.</summary>
-		protected internal void UH(string e, bool look) {
-			if (look && !akx && !ErrorContext.fY(M) && M.Equals(O.y(V))) {
+		/// <summary>
+		/// The value at the current path goes under its mapped column, when the map names the path
+		/// and mapping is asked for; the first value at path M is kept in f.
+		/// </summary>
+		protected internal void UH(string e, bool mapped) {
+			string path = O.y(V);
+			if (mapped && akn.ContainsKey(path)) o.q(path, (string)akn.O(path), E);
+			if (!akx && !ErrorContext.fY(M) && M.Equals(path)) {
 				f = E;
 				akx = true;
 			}
