@@ -42,14 +42,8 @@ namespace ODataProvider
 		/// <summary>The index entry at the position.</summary>
 		public IndexInfo V(int index) { return this.h(index); }
 
-		/// <summary>Adds an index entry.</summary>
-		public void Y(IndexInfo index) { this.Add(index); }
-
 		/// <summary>The entries as an array.</summary>
 		public IndexInfo[] c() { return this.g.O(); }
-
-		/// <summary>Keeps only the entries of primary keys.</summary>
-		public void G() { this.g.RemoveAll(delegate (IndexInfo index) { return !index.GetIsprimary(); }); }
 
 		/// <summary>Keeps only the entries whose property matches the pattern (kind 5: a LIKE pattern).</summary>
 		public void s(int kind, string pattern, string propertyName)

@@ -17,9 +17,6 @@ namespace ODataProvider
 		/// <summary>The column at the index.</summary>
 		public ColumnInfo e(int index) { return this.h(index); }
 
-		/// <summary>Adds a column.</summary>
-		public void Y(ColumnInfo column) { this.Add(column); }
-
 		/// <summary>The columns as an array.</summary>
 		public ColumnInfo[] W() { return this.g.O(); }
 

@@ -66,6 +66,18 @@ namespace ODataProvider
 		/// <summary>Sorts the items.</summary>
 		public void Sort() { this.g.Sort(this.Compare); }
 
+		/// <summary>Sorts the items.</summary>
+		public void G() { this.Sort(); }
+
+		/// <summary>Adds an item.</summary>
+		public void Y(T item) { this.g.Add(item); }
+
+		/// <summary>Puts the item at the index in place of the one there.</summary>
+		public void Y(int index, T item) { this.g[index] = item; }
+
+		/// <summary>The items as a list.</summary>
+		public ValueList<T> h() { return new ValueList<T>(this.g); }
+
 		/// <summary>The items the filter keeps.</summary>
 		public T[] Filter(int context, string pattern, string propertyName)
 		{

@@ -14,6 +14,9 @@ namespace ODataProvider
 
 		/// <summary>The entries as an array.</summary>
 		public static T[] Y<T>(this ValueList<T> list, Type type) { return list.ToArray(); }
+
+		/// <summary>The entries as an array.</summary>
+		public static T[] O<T>(this ValueList<T> list) { return list.ToArray(); }
 	}
 }
 
