@@ -32,3 +32,38 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>A file or folder path: whether it stands, its length, its full path; creating and deleting it.</summary>
+	internal sealed class PathInfo
+	{
+		private readonly string path;
+
+		public PathInfo(string path) { this.path = path; }
+
+		/// <summary>Whether a file or folder stands at the path.</summary>
+		public bool F() { return System.IO.File.Exists(this.path) || System.IO.Directory.Exists(this.path); }
+
+		/// <summary>The full path.</summary>
+		public string N() { return System.IO.Path.GetFullPath(this.path); }
+
+		/// <summary>The length of the file in bytes (0 when there is none).</summary>
+		public long a() { return System.IO.File.Exists(this.path) ? new System.IO.FileInfo(this.path).Length : 0; }
+
+		/// <summary>Creates the folder and those above it; whether it stands then.</summary>
+		public bool l()
+		{
+			System.IO.Directory.CreateDirectory(this.path);
+			return System.IO.Directory.Exists(this.path);
+		}
+
+		/// <summary>Deletes the file or (empty) folder; whether it is gone.</summary>
+		public bool m()
+		{
+			if (System.IO.File.Exists(this.path)) System.IO.File.Delete(this.path);
+			else if (System.IO.Directory.Exists(this.path)) System.IO.Directory.Delete(this.path);
+			return !this.F();
+		}
+	}
+}
