@@ -11,6 +11,12 @@ namespace ODataProvider
 		V
 	}
 
+	/// <summary>A data access that lists tables of the given types (the data connection's logging access, and the next one where it has it).</summary>
+	internal interface Sz
+	{
+		TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes);
+	}
+
 	/// <summary>An error a data access raises for a metadata call it does not serve (the connection then falls back).</summary>
 	internal class fA : Exception
 	{
