@@ -22,3 +22,22 @@ namespace SharePointProvider
 	{
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>The licence object the connection's licence provider hands out: the saved key as bytes (none when null).</summary>
+	internal sealed class ByteLicense : System.ComponentModel.License
+	{
+		private byte[] key;
+
+		public ByteLicense(byte[] key) { this.key = key; }
+
+		/// <summary>The saved key (without its closing zero), or "" when none.</summary>
+		public override string LicenseKey
+		{
+			get { return this.key == null ? "" : System.Text.Encoding.Default.GetString(this.key).TrimEnd('\0'); }
+		}
+
+		public override void Dispose() { this.key = null; }
+	}
+}
