@@ -146,6 +146,9 @@ namespace ODataProvider
 		/// <summary>The message (no translation).</summary>
 		public static string Localize(string message) { return message; }
 
+		/// <summary>The message (no translation) with its {n} places filled.</summary>
+		public static string Localize(string message, object[] args) { return c(message, args); }
+
 		/// <summary>An error with the code and the message, its {n} places filled.</summary>
 		public static CompileException e(string code, string message, params object[] args) { return new CompileException(code, c(message, args)); }
 

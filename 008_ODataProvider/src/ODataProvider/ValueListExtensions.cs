@@ -29,6 +29,9 @@ namespace ODataProvider
 		public static void O<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key, TValue value) { map[key] = value; }
 
 		/// <summary>The value under the key, or the default when there is none.</summary>
+		public static TValue Get<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key) { return e(map, key); }
+
+		/// <summary>The value under the key, or the default when there is none.</summary>
 		public static TValue e<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key)
 		{
 			TValue value;
