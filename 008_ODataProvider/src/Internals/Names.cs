@@ -67,3 +67,27 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>The names of the schema collections the connection serves.</summary>
+	internal static class SchemaCollections
+	{
+		/// <summary>The collection that lists the collections.</summary>
+		public const string X = "MetaDataCollections";
+
+		public const string ProcedureParameters = "ProcedureParameters";
+	}
+
+	/// <summary>The name=value pairs of a configuration text (SharePointConnection.Config), in their order.</summary>
+	internal sealed class ConfigQuery
+	{
+		public readonly System.Collections.Generic.List<ParsedSettings> Pairs = new System.Collections.Generic.List<ParsedSettings>();
+
+		public ConfigQuery(string config)
+		{
+			ConnectionStringParser parser = new ConnectionStringParser(config);
+			for (ParsedSettings pair = parser.G(); pair != null; pair = parser.G()) this.Pairs.Add(pair);
+		}
+	}
+}
