@@ -124,3 +124,15 @@ namespace ODataProvider
 		public void ClearAll() { lock (this.pools) this.pools.Clear(); }
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>What the data source can do itself (the ProviderCapabilities setting turns each on or off by name).</summary>
+	internal enum ProviderCapability
+	{
+		DDL,
+		DELETE,
+		EXECUTE,
+		UPSERT
+	}
+}
