@@ -41,6 +41,8 @@ namespace GoogleSheets {
 		}
 
 		public int B() { return Count; }
+		/// <summary>Removes a key.</summary>
+		public void B(TKey key) { Remove(key); }
 
 		/// <summary>The keys, one at a time.</summary>
 		public JsonEnumerator n() { return new JsonEnumerator(Keys); }
@@ -79,6 +81,10 @@ namespace GoogleSheets {
 	/// <summary>An untyped list whose R gives the count.</summary>
 	public class ObjectList : ArrayList {
 		public int R() { return Count; }
+		/// <summary>Inserts a value at a place.</summary>
+		public void m(int index, object value) { Insert(index, value); }
+		/// <summary>Sets the value at a place.</summary>
+		public void O(int index, object value) { this[index] = value; }
 	}
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>

@@ -82,6 +82,19 @@ namespace GoogleSheets {
 			Put(name, value);
 		}
 
+		/// <summary>Sets the value at a place of the list of a name, the list growing as far as that place.</summary>
+		public void xb(string name, string value, int index) {
+			int at = PositionOf(name);
+			ObjectList list = at < 0 ? null : values[at] as ObjectList;
+			if (list == null) {
+				list = new ObjectList();
+				if (at >= 0 && values[at] != null) list.Add(values[at]);
+				Put(name, list);
+			}
+			while (list.Count <= index) list.Add(null);
+			list[index] = value;
+		}
+
 		private void Put(string name, object value) {
 			int position = PositionOf(name);
 			if (position < 0) {

@@ -38,6 +38,9 @@ namespace GoogleSheets {
 		public static string GetStackTrace(Exception e) {
 			return e == null ? null : e.ToString();
 		}
+
+		/// <summary>The message of an error, as the operations pass it on.</summary>
+		public static string h(Exception e) { return e == null ? null : e.Message; }
 	}
 
 	/// <summary>

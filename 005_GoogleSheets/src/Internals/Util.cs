@@ -87,6 +87,44 @@ namespace GoogleSheets {
 			if (string.IsNullOrEmpty(value)) return new string[0];
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
 		}
+		/// <summary>Splits on a separator string: trim trims each part, dropEmpty leaves out empty parts.</summary>
+		public static string[] L(string value, bool trim, string separator, bool dropEmpty) {
+			List<string> parts = new List<string>();
+			foreach (string part in KY(value, separator)) {
+				string item = trim ? part.Trim() : part;
+				if (!dropEmpty || item.Length > 0) parts.Add(item);
+			}
+			return parts.ToArray();
+		}
+		/// <summary>Splits on a separator string, parts trimmed when asked; empty parts stay.</summary>
+		public static string[] aL(string value, bool trim, string separator) { return L(value, trim, separator, false); }
+		/// <summary>Splits on a separator character, parts trimmed when asked; empty parts stay.</summary>
+		public static string[] ah(string value, bool trim, char separator) { return L(value, trim, separator.ToString(), false); }
+		/// <summary>The parts as a list, trimmed, without the empty ones (a list of ids from a setting).</summary>
+		public static ExpressionList<string> aH(string[] parts) {
+			ExpressionList<string> list = new ExpressionList<string>();
+			foreach (string part in parts) if (part != null && part.Trim().Length > 0) list.Add(part.Trim());
+			return list;
+		}
+		/// <summary>The items of a list as an array.</summary>
+		public static string[] aD(ExpressionList<string> items) { return items.ToArray(); }
+		/// <summary>A value as text (null stays null).</summary>
+		public static string PJ(object value) { return value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture); }
+		/// <summary>A name as a key that matches without regard to case.</summary>
+		public static string Pe(string value) { return value == null ? null : value.ToLowerInvariant(); }
+		/// <summary>Whether a from index ai and b from index bi are the same text, without regard to case.</summary>
+		public static bool u(string a, int ai, string b, int bi) {
+			if (a == null || b == null || ai > a.Length || bi > b.Length) return false;
+			return string.Equals(a.Substring(ai), b.Substring(bi), StringComparison.OrdinalIgnoreCase);
+		}
+		/// <summary>A value for an XML attribute: &amp;, &lt; and &gt; escaped, line breaks as character references when asked, quotes when asked.</summary>
+		public static string af(string value, bool lineBreaks, bool quotes) {
+			if (value == null) return null;
+			string text = value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;");
+			if (lineBreaks) text = text.Replace("\r", "&#13;").Replace("\n", "&#10;");
+			if (quotes) text = text.Replace("\"", "&quot;").Replace("'", "&apos;");
+			return text;
+		}
 		public static string[] KK(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
 		public static string[] Split(string value, char separator) { return KK(value, separator); }
 
