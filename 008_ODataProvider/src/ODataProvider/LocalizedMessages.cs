@@ -59,6 +59,8 @@ internal class LocalizedMessages : LocalizableBase {
     return result;
   }
 
+  string LocalizableBase.Localize(string language, string key) { return Translate(language, key); }
+
   public static CompileException CreateError(String code, String message, params System.Object[] args) {
     CompileException error = Localizer.H(Instance, code, message, args);
     return error;

@@ -124,6 +124,8 @@ namespace ODataProvider
             return newstr;
         }
 
+        string LocalizableBase.Localize(string language, string key) { return ResolveMessage(language, key); }
+
         /// <summary>
         /// Formats through the shared instance_, so the localization table above is used for every
         /// static caller.
