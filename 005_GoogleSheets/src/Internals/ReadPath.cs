@@ -1,0 +1,82 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace GoogleSheets {
+	/// <summary>The command behaviours a query runs in: A tells schema-only mode (CommandBehavior.SchemaOnly, 2).</summary>
+	internal static class ExecutionModes {
+		public static bool A(int behavior) { return (behavior & 2) != 0; }
+		public static bool IsSchemaOnly(int behavior) { return A(behavior); }
+	}
+
+	/// <summary>
+	/// The page provider of a read the client pages itself: the page size (v) and the offset (n)
+	/// of the rows already served; O reads the offset a page token holds, from a position on.
+	/// </summary>
+	internal class PagingHelper : PageProvider {
+		public int PageSize;
+		public int Offset;
+
+		public void v(int pageSize) { PageSize = pageSize; }
+		public void n(int offset) { Offset = offset; }
+
+		public static int O(string token, int[] position) {
+			int value = 0;
+			int i = position[0];
+			while (i < token.Length && char.IsWhiteSpace(token[i])) i++;
+			while (i < token.Length && char.IsDigit(token[i])) {
+				value = value * 10 + (token[i] - '0');
+				i++;
+			}
+			position[0] = i;
+			return value;
+		}
+	}
+
+	/// <summary>
+	/// Tables found for a name: s tells whether one of that name is in the list, O gives it;
+	/// t records the status code and text the list was last given.
+	/// </summary>
+	internal class TableInfoList {
+		private readonly List<TableInfo> tables = new List<TableInfo>();
+		public int StatusCode;
+		public string StatusText;
+
+		public TableInfoList() { }
+		public TableInfoList(TableInfo[] items) { if (items != null) tables.AddRange(items); }
+
+		public bool s(string name) { return O(name) != null; }
+
+		public TableInfo O(string name) {
+			foreach (TableInfo table in tables) {
+				if (string.Equals(table.GetTableName(), name, StringComparison.OrdinalIgnoreCase)) return table;
+			}
+			return null;
+		}
+
+		public void t(int code, string text) { StatusCode = code; StatusText = text; }
+
+		public void Add(TableInfo table) { tables.Add(table); }
+		public TableInfo[] ToArray() { return tables.ToArray(); }
+	}
+
+	/// <summary>The result of a statement that gives no rows, only the count it changed (af).</summary>
+	internal class RowCountResultSet : IResultSet {
+		private readonly long count;
+
+		public RowCountResultSet(long count) { this.count = count; }
+
+		public long af() { return count; }
+
+		public bool Previous() { return false; }
+		public bool Next() { return false; }
+		public bool Absolute(int row) { return false; }
+		public void Close() { }
+		public ColumnInfo[] GetMetadata() { return new ColumnInfo[0]; }
+		public object GetValue(int colIndex) { throw new InvalidOperationException("No current row."); }
+		public object GetValue(int colIndex, int dataType) { return GetValue(colIndex); }
+		public int GetColumnCount() { return 0; }
+		public int GetRowsAffected() { return (int)count; }
+		public void AddNextPageWatcher(INextPageWatcher watcher) { }
+	}
+}
