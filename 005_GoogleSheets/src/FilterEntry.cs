@@ -67,6 +67,8 @@ namespace GoogleSheets
       return result;
     }
 
+    public string q() { return GetValue(); }
+
     public void SetValue(string value)
     {
       this.value = value;

@@ -9,6 +9,7 @@ namespace GoogleSheets {
 		public LicenseRecord(string key, string value) { Key = key; Value = value; }
 		public string N { get { return Key; } }
 		public string m { get { return Value; } }
+		public string B { get { return Key; } }
 	}
 
 	/// <summary>

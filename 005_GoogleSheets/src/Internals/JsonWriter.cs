@@ -43,6 +43,9 @@ namespace GoogleSheets {
 			return position >= 0 && position < values.Count ? values[position] : null;
 		}
 
+		/// <summary>Lets go of all names and values of the item.</summary>
+		public void Hl() { values.Clear(); names.Clear(); }
+
 		/// <summary>The value of a name as text (the first one of a list); null when it is absent.</summary>
 		public string Hr(string name) {
 			object value = ValueOf(name);

@@ -22,6 +22,19 @@ namespace GoogleSheets {
 			return new NumberFormatter(DateTime.ParseExact(text, format, culture ?? CultureInfo.InvariantCulture, styles));
 		}
 
+		/// <summary>
+		/// Reads a date in any form the invariant culture reads (ISO 8601 among them); a date
+		/// without a zone is taken as local time when assumeLocal is set, and the date is turned
+		/// into UTC when toUniversal is set. It throws when the text does not read.
+		/// </summary>
+		public static NumberFormatter m(string text, bool assumeLocal, bool toUniversal) {
+			DateTimeStyles styles = (assumeLocal ? DateTimeStyles.AssumeLocal : DateTimeStyles.AssumeUniversal) | (toUniversal ? DateTimeStyles.AdjustToUniversal : DateTimeStyles.None);
+			return new NumberFormatter(DateTime.Parse(text, CultureInfo.InvariantCulture, styles));
+		}
+
+		/// <summary>The date in a format whose quoted parts are literal ('T'); a trailing Z stands for UTC.</summary>
+		public string Mv(string format) { return value.ToString(format, CultureInfo.InvariantCulture); }
+
 		public int fS() { return value.Hour; }
 		public int fX() { return value.Minute; }
 		public int fK() { return value.Second; }

@@ -80,3 +80,59 @@ namespace GoogleSheets {
 		public void AddNextPageWatcher(INextPageWatcher watcher) { }
 	}
 }
+
+namespace GoogleSheets {
+	/// <summary>The parts of a table name written with dots (one to three parts, each maybe quoted).</summary>
+	internal static class ExpressionTest {
+		public static string[] O(SqlTokenizer tokenizer) {
+			List<string> parts = new List<string>();
+			while (!tokenizer.EOF()) {
+				SqlToken token = tokenizer.NextToken();
+				if (token.IsEmpty()) break;
+				if (token.Kind == TokenKind.Dot) continue;
+				parts.Add(token.Value);
+			}
+			return parts.ToArray();
+		}
+	}
+
+	/// <summary>
+	/// A function of the connector's own SQL whose value the operation fills from the response
+	/// (EFFECTIVEFORMATBACKGROUNDCOLOR): its name, the type it gives, how many arguments it takes,
+	/// and whether it is an aggregate.
+	/// </summary>
+	internal class ConnectorFieldSpec : EvdeFen.Sql.IFunction {
+		private readonly string name;
+		private readonly int returnType;
+		private readonly int minArgs;
+		private readonly int maxArgs;
+		private readonly bool aggregate;
+
+		public ConnectorFieldSpec(string name, int returnType, int minArgs, int maxArgs, bool aggregate) {
+			this.name = name;
+			this.returnType = returnType;
+			this.minArgs = minArgs;
+			this.maxArgs = maxArgs;
+			this.aggregate = aggregate;
+		}
+
+		public string GetName() { return name; }
+		public int GetReturnDataType() { return returnType; }
+		public int GetMinArgs() { return minArgs; }
+		public int GetMaxArgs() { return maxArgs; }
+		public bool IsAggregateFunction() { return aggregate; }
+		public bool IsServerSideFunction() { return true; }
+		public bool IsEvaluatedOnServer() { return true; }
+
+		/// <summary>Checks the number of arguments; the value itself comes with the row.</summary>
+		public IFunctionArg Prepare(IFunctionArg[] args) {
+			int count = args == null ? 0 : args.Length;
+			if (count < minArgs || count > maxArgs)
+				throw new Exception("Wrong list of parameters in the function " + name);
+			return null;
+		}
+
+		/// <summary>The value the operation read for the first argument's column.</summary>
+		public object Evaluate(object[] values) { return values != null && values.Length > 0 ? values[0] : null; }
+	}
+}
