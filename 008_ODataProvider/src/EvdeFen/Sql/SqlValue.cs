@@ -98,6 +98,18 @@ namespace EvdeFen.Sql
             return _text;
         }
 
+        /// <summary>The value as text with numbers and dates written under the culture; a date takes dateFormat when one is given.</summary>
+        public string GetValueAsString(string dateFormat, CultureInfo culture)
+        {
+            if (!IsKnown())
+                return null;
+            if (culture == null || !(_originalValue is IFormattable) || _originalValue is string)
+                return GetValueAsString(dateFormat);
+            if (_originalValue is DateTime && dateFormat != null && dateFormat.Length > 0)
+                return ((DateTime)_originalValue).ToString(dateFormat, culture);
+            return ((IFormattable)_originalValue).ToString(null, culture);
+        }
+
         public string GetValueAsString(string dateFormat, object timeZone)
         {
             if (_originalValue is DateTime && timeZone is TimeZoneInfo)
