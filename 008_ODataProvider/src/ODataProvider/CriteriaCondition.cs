@@ -599,7 +599,7 @@ namespace ODataProvider
         /// <summary>
         /// Wraps one batch of values into a single "left IN (...)" criterion.
         /// </summary>
-        private void AddInCriterion(ItemList<Criterion> criteria, ItemList<EvdeFen.Sql.SqlExpression> values, EvdeFen.Sql.SqlExpression left, bool exact, System.Nullable<bool> value)
+        private void AddInCriterion(ValueList<Criterion> criteria, ValueList<EvdeFen.Sql.SqlExpression> values, EvdeFen.Sql.SqlExpression left, bool exact, System.Nullable<bool> value)
         {
             EvdeFen.Sql.SqlExpressionList list = new EvdeFen.Sql.SqlExpressionList(values.ToArray(typeof(EvdeFen.Sql.SqlExpression)));
             EvdeFen.Sql.SqlCriteria inCriteria = new EvdeFen.Sql.SqlCriteria(left, EvdeFen.Sql.ComparisonType.IN, list);
@@ -619,12 +619,12 @@ namespace ODataProvider
             }
             else
             {
-                ItemList<Criterion> criteria = new ItemList<Criterion>();
+                ValueList<Criterion> criteria = new ValueList<Criterion>();
                 // Without OR-equals, values are cut into IN batches of at most the tip's maximum
                 // size; 7 values with size 3 give batches of 3, 3 and 1.
                 if (!tip.UseOrEquals())
                 {
-                    ItemList<EvdeFen.Sql.SqlExpression> batch = new ItemList<EvdeFen.Sql.SqlExpression>();
+                    ValueList<EvdeFen.Sql.SqlExpression> batch = new ValueList<EvdeFen.Sql.SqlExpression>();
                     for (int index = 0; (index < values.Length); index = (index + 1))
                     {
                         batch.Add(values[index]);

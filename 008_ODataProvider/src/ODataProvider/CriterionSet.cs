@@ -10,7 +10,7 @@ namespace ODataProvider
 	/// </summary>
 	internal class CriterionSet
 	{
-		public CriterionSet(ItemList<Criterion> conditions)
+		public CriterionSet(ValueList<Criterion> conditions)
 		{
 			this.criteria = conditions;
 		}
@@ -22,7 +22,7 @@ namespace ODataProvider
 
 		private CriterionSet(Criterion condition)
 		{
-			this.criteria = new ItemList<Criterion>();
+			this.criteria = new ValueList<Criterion>();
 			this.criteria.Add(condition);
 		}
 
@@ -32,7 +32,7 @@ namespace ODataProvider
 		/// </summary>
 		public CriterionSet And(CriterionSet other)
 		{
-			ItemList<Criterion> combined = new ItemList<Criterion>();
+			ValueList<Criterion> combined = new ValueList<Criterion>();
 			using (ItemEnumerator<Criterion> outer = this.criteria.b())
 			{
 				while (outer.MoveNext())
@@ -82,7 +82,7 @@ namespace ODataProvider
 					}
 				}
 			}
-			ItemList<Criterion> list = new ItemList<Criterion>();
+			ValueList<Criterion> list = new ValueList<Criterion>();
 			foreach (Criterion criterion in hashSet)
 			{
 				list.Add(criterion);
@@ -142,12 +142,12 @@ namespace ODataProvider
 			return this.criteria.G() > 1;
 		}
 
-		public ItemList<Criterion> GetCriteria()
+		public ValueList<Criterion> GetCriteria()
 		{
 			return this.criteria;
 		}
 
-		private ItemList<Criterion> criteria;
+		private ValueList<Criterion> criteria;
 
 		private Criterion combined;
 	}

@@ -6,32 +6,32 @@ using EvdeFen.Sql;
 namespace ODataProvider {
 	internal class MetadataDataAccess : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation {
 
-		private static ItemList<EvdeFen.Sql.ColumnInfo> catalogColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> schemaColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> tablesViewsColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> tableColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> viewColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> tableColumnColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> viewColumnColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> procedureColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> procedureParameterColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> keyColumnColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> foreignKeyColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> connectionPropColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> sqlInfoColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> queryStatsColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> syncStatusColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> identityColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> indexColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> optionColumns;
-		private static ItemList<EvdeFen.Sql.ColumnInfo> informationColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> catalogColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> schemaColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> tablesViewsColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> tableColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> viewColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> tableColumnColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> viewColumnColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> procedureColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> procedureParameterColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> keyColumnColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> foreignKeyColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> connectionPropColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> sqlInfoColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> queryStatsColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> syncStatusColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> identityColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> indexColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> optionColumns;
+		private static ValueList<EvdeFen.Sql.ColumnInfo> informationColumns;
 		private static ColumnIndexMap tablesViewsColumnIndex;
-		private static ItemList<ColumnOverride> customTableColumns;
-		private static ItemList<ColumnOverride> customViewColumns;
-		private static ItemList<ColumnOverride> customTables;
-		private static ItemList<ColumnOverride> customViews;
-		private static ItemList<ColumnOverride> customTablesViews;
-		private static ItemList<ColumnOverride> customCatalogs;
+		private static ValueList<ColumnOverride> customTableColumns;
+		private static ValueList<ColumnOverride> customViewColumns;
+		private static ValueList<ColumnOverride> customTables;
+		private static ValueList<ColumnOverride> customViews;
+		private static ValueList<ColumnOverride> customTablesViews;
+		private static ValueList<ColumnOverride> customCatalogs;
 
 		private string schemaNameFilter;
 		private string tableNameFilter;
@@ -158,7 +158,7 @@ namespace ODataProvider {
 			// returned before any filter value is read or any listing is fetched.
 			if (ConnectionModes.a(cursorType))
 			{
-				return new MetadataResultSet(new ItemList<DataRow2>(), select, connection, (ResultOptions)null);
+				return new MetadataResultSet(new ValueList<BuilderState>(), select, connection, (ResultOptions)null);
 			}
 			string columnName = null;
 			string tableName = null;
@@ -205,7 +205,7 @@ namespace ODataProvider {
 				columnName = (StringUtil.eU(columnNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 			object obj = (select.GetCriteria() == null) ? null : select.GetCriteria().Evaluate();
-			ItemList<DataRow2> rows = null;
+			ValueList<BuilderState> rows = null;
 			
 			// A WHERE clause that evaluates to null or false can match no row, so no listing is
 			// fetched at all and an empty result set is returned.
@@ -319,10 +319,10 @@ namespace ODataProvider {
 			else if (StringUtil.sN("sys_connection_props", select.GetTableName()) || StringUtil.sN("sys_connection_properties", select.GetTableName()))
 			{
 				ConnectionPropertyTable propertyTable = ConnectionProperties.GetPropertyMetadata();
-				ItemList<string> propertyNames = connection.ListConnectionPropertyNames();
+				ValueList<string> propertyNames = connection.ListConnectionPropertyNames();
 				for (int i = 0; i < propertyTable.e(); i++)
 				{
-					DataRow2 propertyRow = propertyTable.h(i);
+					BuilderState propertyRow = propertyTable.h(i);
 					string propertyName = StringUtil.Gs(propertyRow.Dk("PropertyName"));
 					// RTK, OAuthClientId and OAuthClientSecret are skipped, so their Value column
 					// is never filled from the live connection.
@@ -346,7 +346,7 @@ namespace ODataProvider {
 						// These eleven values follow the column order of the property table: name,
 						// description, type, values, default, category, required, value, session
 						// flag, sensitive flag, and the name again.
-						ItemList<string> values = new ItemList<string>();
+						ValueList<string> values = new ValueList<string>();
 						values.Add(sessionName);
 						values.Add("This is a session property, used to save information about this connection.");
 						values.Add("String");
@@ -393,10 +393,10 @@ namespace ODataProvider {
 			}
 			// A null row list becomes an empty list here, so callers always receive a result set,
 			// even for a table name that matched no branch.
-			return new MetadataResultSet(rows == null ? new ItemList<DataRow2>() : rows, select, connection, (ResultOptions)null);
+			return new MetadataResultSet(rows == null ? new ValueList<BuilderState>() : rows, select, connection, (ResultOptions)null);
 		}
 
-		private ItemList<DataRow2> GetCatalogRows(ItemList<ColumnOverride> customizedCatalogColumns)
+		private ValueList<BuilderState> GetCatalogRows(ValueList<ColumnOverride> customizedCatalogColumns)
 		{
 			EvdeFen.Sql.CatalogInfo[] catalogs = null;
 			try
@@ -407,13 +407,13 @@ namespace ODataProvider {
 			{
 				throw new ConnectorException("GetSchemas", StringUtil.WL(exception), exception);
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (catalogs != null)
 			{
 				EvdeFen.Sql.CatalogInfo[] array = catalogs;
 				foreach (EvdeFen.Sql.CatalogInfo catalogInfo in array)
 				{
-					DataRow2 row = SessionFactory.CreateSession();
+					BuilderState row = SessionFactory.CreateSession();
 					row.AI("CatalogName", catalogInfo.GetCatalogName());
 					if (customizedCatalogColumns != null)
 					{
@@ -440,7 +440,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetSchemaRows(string catalogPattern)
+		private ValueList<BuilderState> GetSchemaRows(string catalogPattern)
 		{
 			EvdeFen.Sql.SchemaInfo[] schemas = null;
 			try
@@ -451,13 +451,13 @@ namespace ODataProvider {
 			{
 				throw new ConnectorException("GetCatalogs", StringUtil.WL(exception), exception);
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (schemas != null)
 			{
 				EvdeFen.Sql.SchemaInfo[] array = schemas;
 				foreach (EvdeFen.Sql.SchemaInfo schemaInfo in array)
 				{
-					DataRow2 row = SessionFactory.CreateSession();
+					BuilderState row = SessionFactory.CreateSession();
 					row.AI("CatalogName", schemaInfo.GetCatalogName());
 					row.AI("SchemaName", schemaInfo.GetSchemaName());
 					rows.Add(row);
@@ -466,7 +466,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetTableRows(string catalogPattern, string schemaPattern, string tablePattern, string[] tableTypes, ItemList<ColumnOverride> customizedTableColumns)
+		private ValueList<BuilderState> GetTableRows(string catalogPattern, string schemaPattern, string tablePattern, string[] tableTypes, ValueList<ColumnOverride> customizedTableColumns)
 		{
 			ListingOptions dbQueryOption = new ListingOptions();
 			dbQueryOption.y = connection.GetDbOptionBoolOr(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
@@ -503,10 +503,10 @@ namespace ODataProvider {
 			{
 				tables.s(5, tableNameFilter, "TableName");
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < tables.e(); i++)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.TableInfo tableInfo = tables.GetTableInfo(i);
 				row.AI("CatalogName", tableInfo.GetCatalogName());
 				row.AI("SchemaName", tableInfo.GetSchemaName());
@@ -537,16 +537,16 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetIdentityRows()
+		private ValueList<BuilderState> GetIdentityRows()
 		{
 			SchemaCache identityResult = connection.GetSchemaCache();
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (identityResult != null)
 			{
 				// An empty key name makes each row read its Id from a field named Id, and makes
 				// the result-set path below skip the Id column.
 				string lastRowID = FindPrimaryKeyColumn(identityResult.q(), connection);
-				ItemList<DataRow2> resultList = identityResult.W();
+				ValueList<BuilderState> resultList = identityResult.W();
 				string batch = identityResult.u();
 				SqlParser sql = identityResult.h();
 				// The operation label comes from the statement type held in the cache. It stays
@@ -574,13 +574,13 @@ namespace ODataProvider {
 				}
 				if (resultList != null)
 				{
-					ItemEnumerator<DataRow2> enumerator = resultList.b();
+					ItemEnumerator<BuilderState> enumerator = resultList.b();
 					try
 					{
 						while (enumerator.MoveNext())
 						{
-							DataRow2 result = enumerator.Current;
-							DataRow2 row = SessionFactory.CreateSession();
+							BuilderState result = enumerator.Current;
+							BuilderState row = SessionFactory.CreateSession();
 							row.AI("Id", result.Dk((StringUtil.GD(lastRowID)) ? "Id" : lastRowID));
 							row.AI("Batch", batch);
 							row.AI("Operation", operation);
@@ -636,7 +636,7 @@ namespace ODataProvider {
 						int num = (StringUtil.GD(lastRowID)) ? -1 : resultInfo.W(lastRowID, (string)null);
 						while (iResultSet.Next())
 						{
-							DataRow2 row = SessionFactory.CreateSession();
+							BuilderState row = SessionFactory.CreateSession();
 							if (num > -1)
 							{
 								row.AI("Id", (string)iResultSet.GetValue(num, 16));
@@ -673,7 +673,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetIndexRows(string catalogPattern, string schemaPattern, string tablePattern)
+		private ValueList<BuilderState> GetIndexRows(string catalogPattern, string schemaPattern, string tablePattern)
 		{
 			IndexCollection indexes = null;
 			indexes = connection.ListIndexes(catalogPattern, schemaPattern, tablePattern);
@@ -685,11 +685,11 @@ namespace ODataProvider {
 			{
 				indexes.s(5, tableNameFilter, "TableName");
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < indexes.e(); i++)
 			{
 				EvdeFen.Sql.IndexInfo indexInfo = indexes.V(i);
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				row.AI("CatalogName", indexInfo.GetCatalogName());
 				row.AI("SchemaName", indexInfo.GetSchemaName());
 				row.AI("TableName", indexInfo.GetTableName());
@@ -705,7 +705,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetViewRows(string catalogPattern, string schemaPattern, string tablePattern, ItemList<ColumnOverride> customizedViewColumns)
+		private ValueList<BuilderState> GetViewRows(string catalogPattern, string schemaPattern, string tablePattern, ValueList<ColumnOverride> customizedViewColumns)
 		{
 			TableInfoList views = connection.ListViews(catalogPattern, schemaPattern, tablePattern);
 			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -716,10 +716,10 @@ namespace ODataProvider {
 			{
 				views.s(5, tableNameFilter, "TableName");
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < views.e(); i++)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.TableInfo tableInfo = views.GetTableInfo(i);
 				row.AI("CatalogName", tableInfo.GetCatalogName());
 				row.AI("SchemaName", tableInfo.GetSchemaName());
@@ -751,7 +751,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetTablesViewsRows(string catalogPattern, string schemaPattern, string tablePattern)
+		private ValueList<BuilderState> GetTablesViewsRows(string catalogPattern, string schemaPattern, string tablePattern)
 		{
 			TableInfoList tablesAndViews = connection.ListTablesAndViews(catalogPattern, schemaPattern, tablePattern, false);
 			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -766,7 +766,7 @@ namespace ODataProvider {
 			{
 				tablesAndViews.G();
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < tablesAndViews.e(); i++)
 			{
 				// The values are stored by position, so they must be added in the same order as
@@ -842,13 +842,13 @@ namespace ODataProvider {
 				// The row is built over tablesViewsColumnIndex, which GetTablesViewsColumns fills
 				// under the lock. That method must run before this one, or the index is still
 				// null.
-				DataRow2 item = new IRowBuilder(new ResultRow("", new RowSourceOptions(false, tablesViewsColumnIndex, values, (ObjectList2)null)), true);
+				BuilderState item = new IRowBuilder(new ResultRow("", new RowSourceOptions(false, tablesViewsColumnIndex, values, (ObjectList2)null)), true);
 				rows.Add(item);
 			}
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetColumnRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ItemList<ColumnOverride> customizedColumns)
+		private ValueList<BuilderState> GetColumnRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ValueList<ColumnOverride> customizedColumns)
 		{
 			ColumnCollection columns = new ColumnCollection();
 			// Types 2 and above take the primary-key listing, and anything lower takes the full
@@ -900,11 +900,11 @@ namespace ODataProvider {
 				columns.s(5, columnNameFilter, "ColumnName");
 			}
 			string connectionProperty = connection.GetConnectionProperty("PseudoColumns");
-			ItemList<md> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<md> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < columns.e(); i++)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.ColumnInfo columnInfo = columns.e(i);
 				bool isPseudoColumn = StringUtil.sh(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				// When IsPseudoColumn = true is requested, only pseudo columns are kept. Otherwise
@@ -1012,7 +1012,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetKeyColumnRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ItemList<ColumnOverride> customizedColumns)
+		private ValueList<BuilderState> GetKeyColumnRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ValueList<ColumnOverride> customizedColumns)
 		{
 			if (type == 4)
 			{
@@ -1024,12 +1024,12 @@ namespace ODataProvider {
 			{
 				return GetPrimaryKeyRows(catalogPattern, schemaPattern, tablePattern);
 			}
-			ItemList<DataRow2> rows = GetPrimaryKeyRows(catalogPattern, schemaPattern, tablePattern);
+			ValueList<BuilderState> rows = GetPrimaryKeyRows(catalogPattern, schemaPattern, tablePattern);
 			rows.W(GetForeignKeyRows(catalogPattern, schemaPattern, tablePattern, columnPattern, 5, pseudoColumns, customizedColumns));
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetPrimaryKeyRows(string catalogPattern, string schemaPattern, string tablePattern)
+		private ValueList<BuilderState> GetPrimaryKeyRows(string catalogPattern, string schemaPattern, string tablePattern)
 		{
 			ColumnCollection columns = connection.ListPrimaryKeys(catalogPattern, schemaPattern, tablePattern);
 			ColumnCollection keyColumns = new ColumnCollection();
@@ -1046,7 +1046,7 @@ namespace ODataProvider {
 			return CreatePrimaryKeyRows(keyColumns.W());
 		}
 
-		private ItemList<DataRow2> GetForeignKeyRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ItemList<ColumnOverride> customizedColumns)
+		private ValueList<BuilderState> GetForeignKeyRows(string catalogPattern, string schemaPattern, string tablePattern, string columnPattern, int type, bool pseudoColumns, ValueList<ColumnOverride> customizedColumns)
 		{
 			var foreignKeys = new EvdeFen.Sql.ForeignKeyInfo[0];
 			// Type 6 lists exported keys with direction 2, and any other type lists imported keys
@@ -1074,7 +1074,7 @@ namespace ODataProvider {
 			return this.CreateForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
 		
-		private ItemList<DataRow2> GetProcedureRows(string catalogPattern, string schemaPattern, string procedurePattern, string pType)
+		private ValueList<BuilderState> GetProcedureRows(string catalogPattern, string schemaPattern, string procedurePattern, string pType)
 		{
 			StoredProcedureList procedures = connection.ListProceduresSorted(catalogPattern, schemaPattern, procedurePattern, false);
 			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -1089,10 +1089,10 @@ namespace ODataProvider {
 			{
 				procedures.s(5, pType, "ProcedureType");
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < procedures.e(); i++)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.SpInfo spInfo = procedures.GetProcedure(i);
 				row.AI("CatalogName", spInfo.GetCatalogName());
 				row.AI("SchemaName", spInfo.GetSchemaName());
@@ -1104,7 +1104,7 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetProcedureParameterRows(string catalogPattern, string schemaPattern, string procedurePattern, string columnPattern)
+		private ValueList<BuilderState> GetProcedureParameterRows(string catalogPattern, string schemaPattern, string procedurePattern, string columnPattern)
 		{
 			StoredProcedureParameterList spColumns = connection.ListProcedureParametersRaw(catalogPattern, schemaPattern, procedurePattern);
 			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -1125,10 +1125,10 @@ namespace ODataProvider {
 			{
 				spColumns.s(5, columnPattern, "ColumnName");
 			}
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < spColumns.e(); i++)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.SpParameterInfo spParameterInfo = spColumns.GetParameter(i);
 				row.AI("CatalogName", spParameterInfo.GetCatalogName());
 				row.AI("SchemaName", spParameterInfo.GetSchemaName());
@@ -1151,9 +1151,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetQueryStatsRows(string concurrentConnID, string idStr)
+		private ValueList<BuilderState> GetQueryStatsRows(string concurrentConnID, string idStr)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			RunningQuery[] runningQueries = RunningQueryRegistry.m(concurrentConnID, idStr);
 			RunningQuery[] array = runningQueries;
 			foreach (RunningQuery runningQuery in array)
@@ -1163,9 +1163,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetSyncStatusRows(string queryText)
+		private ValueList<BuilderState> GetSyncStatusRows(string queryText)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			EvdeFen.Sql.SqlReplicateStatement replicate = null;
 			ReplicationStatus status;
 			// An empty query text passes a null statement, and the rows then come from status with
@@ -1181,7 +1181,7 @@ namespace ODataProvider {
 			// non-null.
 			while (status.W())
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				row.AI("ReplicateId", status.e());
 				row.AI("Query", status.m());
 				row.AI("Source", status.r());
@@ -1209,9 +1209,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private static DataRow2 CreateQueryStatsRow(RunningQuery qry)
+		private static BuilderState CreateQueryStatsRow(RunningQuery qry)
 		{
-			DataRow2 row = SessionFactory.CreateSession();
+			BuilderState row = SessionFactory.CreateSession();
 			row.AI("Id", qry.E);
 			row.AI("ConnectionId", qry.n);
 			row.AI("Sql", qry.M);
@@ -1229,7 +1229,7 @@ namespace ODataProvider {
 			{
 				if (catalogColumns == null)
 				{
-					catalogColumns = new ItemList<ColumnInfo>();
+					catalogColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					catalogColumns.Add(CreateColumn("sys_catalogs", "CatalogName", "255", num++, "string", false, true, null));
 					LoadCustomCatalogs();
@@ -1265,7 +1265,7 @@ namespace ODataProvider {
 			{
 				if (schemaColumns == null)
 				{
-					schemaColumns = new ItemList<ColumnInfo>();
+					schemaColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					schemaColumns.Add(CreateColumn("sys_schemas", "CatalogName", "255", num++, "string", false, true, null));
 					schemaColumns.Add(CreateColumn("sys_schemas", "SchemaName", "255", num++, "string", false, true, null));
@@ -1280,7 +1280,7 @@ namespace ODataProvider {
 			{
 				if (tablesViewsColumns == null)
 				{
-					tablesViewsColumns = new ItemList<ColumnInfo>();
+					tablesViewsColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					tablesViewsColumns.Add(CreateColumn("sys_tablesviews", "CatalogName", "255", num++, "string", false, true, null));
 					tablesViewsColumns.Add(CreateColumn("sys_tablesviews", "SchemaName", "255", num++, "string", false, true, null));
@@ -1328,7 +1328,7 @@ namespace ODataProvider {
 			{
 				if (tableColumns == null)
 				{
-					tableColumns = new ItemList<ColumnInfo>();
+					tableColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					tableColumns.Add(CreateColumn("sys_tables", "CatalogName", "255", num++, "string", false, true, null));
 					tableColumns.Add(CreateColumn("sys_tables", "SchemaName", "255", num++, "string", false, true, null));
@@ -1366,7 +1366,7 @@ namespace ODataProvider {
 			{
 				if (viewColumns == null)
 				{
-					viewColumns = new ItemList<ColumnInfo>();
+					viewColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					viewColumns.Add(CreateColumn("sys_views", "CatalogName", "255", num++, "string", false, true, null));
 					viewColumns.Add(CreateColumn("sys_views", "SchemaName", "255", num++, "string", false, true, null));
@@ -1405,7 +1405,7 @@ namespace ODataProvider {
 			{
 				if (informationColumns == null)
 				{
-					informationColumns = new ItemList<ColumnInfo>();
+					informationColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					informationColumns.Add(CreateColumn("sys_information", "Product", "255", num++, "string", false, true, null));
 					informationColumns.Add(CreateColumn("sys_information", "Version", "255", num++, "string", false, true, null));
@@ -1428,7 +1428,7 @@ namespace ODataProvider {
 			{
 				if (tableColumnColumns == null)
 				{
-					tableColumnColumns = new ItemList<ColumnInfo>();
+					tableColumnColumns = new ValueList<ColumnInfo>();
 					LoadCustomTableColumns();
 					AddColumnColumns(tableColumnColumns, "EvdeFen", "SharePoint", "sys_tablecolumns", customTableColumns);
 				}
@@ -1442,7 +1442,7 @@ namespace ODataProvider {
 			{
 				if (viewColumnColumns == null)
 				{
-					viewColumnColumns = new ItemList<ColumnInfo>();
+					viewColumnColumns = new ValueList<ColumnInfo>();
 					LoadCustomViewColumns();
 					AddColumnColumns(viewColumnColumns, "EvdeFen", "SharePoint", "sys_viewcolumns", customViewColumns);
 				}
@@ -1450,11 +1450,11 @@ namespace ODataProvider {
 			return new ColumnCollection(viewColumnColumns.Y(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		
-		private static void AddColumnColumns(ItemList<EvdeFen.Sql.ColumnInfo> columns, 
+		private static void AddColumnColumns(ValueList<EvdeFen.Sql.ColumnInfo> columns, 
 								string category_name,
 								string source_name,
 								string table_name,
-								ItemList<ColumnOverride> custom_column ) 
+								ValueList<ColumnOverride> custom_column ) 
 		{
 			int position = 0;
 			columns.Add(ColumnInfoFactory.o(category_name, source_name, table_name, "CatalogName", "255", position++,
@@ -1527,7 +1527,7 @@ namespace ODataProvider {
 			{
 				if (identityColumns == null)
 				{
-					identityColumns = new ItemList<ColumnInfo>();
+					identityColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					identityColumns.Add(CreateColumn("sys_identity", "Id", "255", num++, "string", false, true, null));
 					identityColumns.Add(CreateColumn("sys_identity", "Batch", "255", num++, "string", false, true, null));
@@ -1544,7 +1544,7 @@ namespace ODataProvider {
 			{
 				if (indexColumns == null)
 				{
-					indexColumns = new ItemList<ColumnInfo>();
+					indexColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					indexColumns.Add(CreateColumn("sys_indexes", "CatalogName", "255", num++, "string", false, true, null));
 					indexColumns.Add(CreateColumn("sys_indexes", "SchemaName", "255", num++, "string", false, true, null));
@@ -1567,7 +1567,7 @@ namespace ODataProvider {
 			{
 				if (procedureColumns == null)
 				{
-					procedureColumns = new ItemList<ColumnInfo>();
+					procedureColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					procedureColumns.Add(CreateColumn("sys_procedures", "CatalogName", "255", num++, "string", false, true, null));
 					procedureColumns.Add(CreateColumn("sys_procedures", "SchemaName", "255", num++, "string", false, true, null));
@@ -1585,7 +1585,7 @@ namespace ODataProvider {
 			{
 				if (procedureParameterColumns == null)
 				{
-					procedureParameterColumns = new ItemList<ColumnInfo>();
+					procedureParameterColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					procedureParameterColumns.Add(CreateColumn("sys_procedureparameters", "CatalogName", "255", num++, "string", false, true, null));
 					procedureParameterColumns.Add(CreateColumn("sys_procedureparameters", "SchemaName", "255", num++, "string", false, true, null));
@@ -1614,7 +1614,7 @@ namespace ODataProvider {
 			{
 				if (keyColumnColumns == null)
 				{
-					keyColumnColumns = new ItemList<ColumnInfo>();
+					keyColumnColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					keyColumnColumns.Add(CreateColumn("sys_keycolumns", "CatalogName", "255", num++, "string", false, true, null));
 					keyColumnColumns.Add(CreateColumn("sys_keycolumns", "SchemaName", "255", num++, "string", false, true, null));
@@ -1639,7 +1639,7 @@ namespace ODataProvider {
 			{
 				if (foreignKeyColumns == null)
 				{
-					foreignKeyColumns = new ItemList<ColumnInfo>();
+					foreignKeyColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					foreignKeyColumns.Add(CreateColumn("sys_keycolumns", "CatalogName", "255", num++, "string", false, true, null));
 					foreignKeyColumns.Add(CreateColumn("sys_keycolumns", "SchemaName", "255", num++, "string", false, true, null));
@@ -1664,7 +1664,7 @@ namespace ODataProvider {
 			{
 				if (connectionPropColumns == null)
 				{
-					connectionPropColumns = new ItemList<ColumnInfo>();
+					connectionPropColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					connectionPropColumns.Add(CreateColumn("sys_connection_props", "Name", "255", num++, "string", false, true, null));
 					connectionPropColumns.Add(CreateColumn("sys_connection_props", "ShortDescription", "2000", num++, "string", false, true, null));
@@ -1687,7 +1687,7 @@ namespace ODataProvider {
 			{
 				if (sqlInfoColumns == null)
 				{
-					sqlInfoColumns = new ItemList<ColumnInfo>();
+					sqlInfoColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					sqlInfoColumns.Add(CreateColumn("sys_sqlinfo", "NAME", "255", num++, "string", false, true, null));
 					sqlInfoColumns.Add(CreateColumn("sys_sqlinfo", "VALUE", "2000", num++, "string", false, true, null));
@@ -1702,7 +1702,7 @@ namespace ODataProvider {
 			{
 				if (queryStatsColumns == null)
 				{
-					queryStatsColumns = new ItemList<ColumnInfo>();
+					queryStatsColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "Id", "255", num++, "string", true, true, null));
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "Sql", "255", num++, "string", false, true, null));
@@ -1720,7 +1720,7 @@ namespace ODataProvider {
 			{
 				if (syncStatusColumns == null)
 				{
-					syncStatusColumns = new ItemList<ColumnInfo>();
+					syncStatusColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					syncStatusColumns.Add(CreateColumn("sys_syncstatus", "ReplicateId", "255", num++, "string", false, true, null));
 					syncStatusColumns.Add(CreateColumn("sys_syncstatus", "Source", "4000", num++, "string", false, true, null));
@@ -1743,7 +1743,7 @@ namespace ODataProvider {
 			{
 				if (optionColumns == null)
 				{
-					optionColumns = new ItemList<ColumnInfo>();
+					optionColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					optionColumns.Add(CreateColumn("sys_options", "Name", "255", num++, "string", false, true, null));
 					optionColumns.Add(CreateColumn("sys_options", "Value", "2000", num++, "string", false, true, null));
@@ -1787,14 +1787,14 @@ namespace ODataProvider {
 		/// entry invalid. An empty name on either side drops the entry, and when nothing is
 		/// configured the result is an empty list, never null.
 		/// </summary>
-		private static ItemList<ColumnOverride> LoadCustomColumns(EvdeFen.Sql.DbOptions customizedOption)
+		private static ValueList<ColumnOverride> LoadCustomColumns(EvdeFen.Sql.DbOptions customizedOption)
 		{
 			string[] configAsStringArray = ConfigStore.v.GetConfigAsStringArray(customizedOption);
 			if (configAsStringArray == null)
 			{
-				return new ItemList<ColumnOverride>();
+				return new ValueList<ColumnOverride>();
 			}
-			ItemList<ColumnOverride> overrides = new ItemList<ColumnOverride>();
+			ValueList<ColumnOverride> overrides = new ValueList<ColumnOverride>();
 			foreach (string s in configAsStringArray)
 			{
 				EvdeFen.Sql.SqlTokenizer sqlTokenizer = new EvdeFen.Sql.SqlTokenizer(s);
@@ -1822,13 +1822,13 @@ namespace ODataProvider {
 			return overrides;
 		}
 
-		private ItemList<DataRow2> CreateForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignkeys, string foreignKeyType)
+		private ValueList<BuilderState> CreateForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignkeys, string foreignKeyType)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			EvdeFen.Sql.ForeignKeyInfo[] array = foreignkeys;
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKeyInfo in array)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				row.AI("CatalogName", foreignKeyInfo.GetFkCatalogName());
 				row.AI("SchemaName", foreignKeyInfo.GetFkSchemaName());
 				row.AI("TableName", foreignKeyInfo.GetFkTableName());
@@ -1851,13 +1851,13 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private static ItemList<DataRow2> CreatePrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
+		private static ValueList<BuilderState> CreatePrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			EvdeFen.Sql.ColumnInfo[] array = columns;
 			foreach (EvdeFen.Sql.ColumnInfo columnInfo in array)
 			{
-				DataRow2 row = SessionFactory.CreateSession();
+				BuilderState row = SessionFactory.CreateSession();
 				row.AI("CatalogName", columnInfo.GetCatalogName());
 				row.AI("SchemaName", columnInfo.GetSchemaName());
 				row.AI("TableName", columnInfo.GetTableName());
@@ -1878,15 +1878,15 @@ namespace ODataProvider {
 		/// Only LIKE, compared through PatternMatcher, and = are handled. Any other operator
 		/// matches nothing, and rows whose column is null are always dropped.
 		/// </summary>
-		private static ItemList<DataRow2> FilterRows(string colName, string opStr, string value, ItemList<DataRow2> cached_res)
+		private static ValueList<BuilderState> FilterRows(string colName, string opStr, string value, ValueList<BuilderState> cached_res)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
-			ItemEnumerator<DataRow2> enumerator = cached_res.b();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
+			ItemEnumerator<BuilderState> enumerator = cached_res.b();
 			try
 			{
 				while (enumerator.MoveNext())
 				{
-					DataRow2 current = enumerator.Current;
+					BuilderState current = enumerator.Current;
 					string text = current.Dk(colName);
 					if (text != null)
 					{
@@ -1916,9 +1916,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode conNode, SharePointConnection2 iConnection)
+		private ValueList<BuilderState> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode conNode, SharePointConnection2 iConnection)
 		{
-			ItemList<DataRow2> rows = this.BuildSqlInfoRows(iConnection);
+			ValueList<BuilderState> rows = this.BuildSqlInfoRows(iConnection);
 			// Only a single comparison of a column with a value is applied. Compound conditions
 			// return every row unfiltered.
 			if (conNode is EvdeFen.Sql.SqlCriteria)
@@ -1942,9 +1942,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private static ItemList<DataRow2> GetOptionRows(EvdeFen.Sql.SqlConditionNode conNode)
+		private static ValueList<BuilderState> GetOptionRows(EvdeFen.Sql.SqlConditionNode conNode)
 		{
-			ItemList<DataRow2> rows = BuildOptionRows();
+			ValueList<BuilderState> rows = BuildOptionRows();
 			if (conNode is EvdeFen.Sql.SqlCriteria)
 			{
 				EvdeFen.Sql.SqlCriteria sqlCriteria = (EvdeFen.Sql.SqlCriteria)conNode;
@@ -1966,10 +1966,10 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> GetInformationRows()
+		private ValueList<BuilderState> GetInformationRows()
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
-			DataRow2 row = SessionFactory.CreateSession();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
+			BuilderState row = SessionFactory.CreateSession();
 			row.AI("Product", ConnectionProperties.GetConnectionProperty("Product"));
 			row.AI("Version", ConnectionProperties.GetConnectionProperty("Version"));
 			row.AI("Datasource", ConnectionProperties.GetConnectionProperty("Datasource"));
@@ -1984,9 +1984,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private ItemList<DataRow2> BuildSqlInfoRows(SharePointConnection2 iConnection)
+		private ValueList<BuilderState> BuildSqlInfoRows(SharePointConnection2 iConnection)
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			string aggregateFunctions = "";
 			// These flags are read through IsBulkKeywordEnabled. The full join or subquery text is
 			// used only when the plain keyword is off.
@@ -2080,9 +2080,9 @@ namespace ODataProvider {
 			return rows;
 		}
 
-		private static ItemList<DataRow2> BuildOptionRows()
+		private static ValueList<BuilderState> BuildOptionRows()
 		{
-			ItemList<DataRow2> rows = new ItemList<DataRow2>();
+			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			// Options are listed in enum order. Only string, bool, int and string-array values
 			// become rows, and arrays are joined with commas and no spaces.
 			System.Array values = System.Enum.GetValues(typeof(EvdeFen.Sql.DbOptions));
@@ -2180,17 +2180,17 @@ namespace ODataProvider {
 			return builder.ToString();
 		}
 
-		private static DataRow2 CreateSqlInfoRow(string name, string value)
+		private static BuilderState CreateSqlInfoRow(string name, string value)
 		{
-			DataRow2 row = SessionFactory.CreateSession();
+			BuilderState row = SessionFactory.CreateSession();
 			row.AI("NAME", name);
 			row.AI("VALUE", value);
 			return row;
 		}
 
-		private static DataRow2 CreateOptionRow(string name, string value)
+		private static BuilderState CreateOptionRow(string name, string value)
 		{
-			DataRow2 row = SessionFactory.CreateSession();
+			BuilderState row = SessionFactory.CreateSession();
 			row.AI("Name", name);
 			row.AI("Value", value);
 			return row;
@@ -2229,11 +2229,11 @@ namespace ODataProvider {
 			return result;
 		}
 
-		private static ItemList<ColumnOverride> MergeCustomTablesViews()
+		private static ValueList<ColumnOverride> MergeCustomTablesViews()
 		{
 			LoadCustomTables();
 			LoadCustomViews();
-			ItemList<ColumnOverride> merged = new ItemList<ColumnOverride>();
+			ValueList<ColumnOverride> merged = new ValueList<ColumnOverride>();
 			// This expects LoadCustomTables and LoadCustomViews to have left both lists non-null,
 			// which LoadCustomColumns guarantees.
 			ItemEnumerator<ColumnOverride> enumerator = customTables.b();

@@ -18,13 +18,13 @@ namespace ODataProvider
 		internal void LoadEvaluation(IQueryEvaluationResult queryEvaluation, bool forceWhere)
 		{
 			this.unsupported = queryEvaluation.GetUnsupportedOperations();
-			ItemList<object> extraElements = queryEvaluation.GetUnsupportedElements();
+			ValueList<object> extraElements = queryEvaluation.GetUnsupportedElements();
 			this.resultInfo = queryEvaluation.GetResultInfo();
 			this.executionTips = queryEvaluation.GetExecutionTips();
 			this.hasEvaluation = this.unsupported != null;
 			if (!this.hasEvaluation)
 			{
-				this.unsupported = new KeyValueMap<OperationRank, ItemList<object>>();
+				this.unsupported = new KeyValueMap<OperationRank, ValueList<object>>();
 				// Partial only for results other than None, and Partial needs extra elements as
 				// well; otherwise the filter has to run locally.
 				bool partial = this.resultInfo != ResultInfo.None && (this.resultInfo != ResultInfo.Partial || extraElements != null);
@@ -34,12 +34,12 @@ namespace ODataProvider
 				}
 				else
 				{
-					this.unsupported.O(OperationRank.Offset, new ItemList<object>());
+					this.unsupported.O(OperationRank.Offset, new ValueList<object>());
 				}
 			}
 			if (forceWhere && !this.unsupported.ContainsKey(OperationRank.Where))
 			{
-				ItemList<object> whereElements = new ItemList<object>();
+				ValueList<object> whereElements = new ValueList<object>();
 				// The placeholder marks the whole WHERE clause as unsupported; GetRank maps it
 				// straight back to Where.
 				whereElements.Add(Placeholder.E);
@@ -56,7 +56,7 @@ namespace ODataProvider
 			this.UpdatePushdownLevel();
 		}
 
-		private void AddElements(ItemList<object> extraCheckElements)
+		private void AddElements(ValueList<object> extraCheckElements)
 		{
 			if (extraCheckElements != null)
 			{
@@ -74,10 +74,10 @@ namespace ODataProvider
 
 		protected void AddUnsupported(object anElement, OperationRank rank)
 		{
-			ItemList<object> elements = this.GetRankElements(rank);
+			ValueList<object> elements = this.GetRankElements(rank);
 			if (elements == null)
 			{
-				elements = new ItemList<object>();
+				elements = new ValueList<object>();
 				this.unsupported.O(rank, elements);
 			}
 			elements.Add(anElement);
@@ -233,7 +233,7 @@ namespace ODataProvider
 		/// </summary>
 		private void Reclassify(OperationRank rank)
 		{
-			ItemList<object> elements = this.unsupported.e(rank);
+			ValueList<object> elements = this.unsupported.e(rank);
 			if (elements != null)
 			{
 				using (ItemEnumerator<object> enumerator = elements.b())
@@ -289,7 +289,7 @@ namespace ODataProvider
 		{
 			if (this.pushdownLevel.CompareTo(rank) == 0)
 			{
-				ItemList<object> elements = this.GetRankElements(rank);
+				ValueList<object> elements = this.GetRankElements(rank);
 				if (elements == null)
 				{
 					return SupportLevel.None;
@@ -389,7 +389,7 @@ namespace ODataProvider
 		{
 			if (!this.hasEvaluation)
 			{
-				ItemList<object> elements = this.GetRankElements(OperationRank.Limit);
+				ValueList<object> elements = this.GetRankElements(OperationRank.Limit);
 				bool empty = elements == null || elements.G() == 0;
 				return empty && this.resultInfo == ResultInfo.Partial && limitValue <= 0;
 			}
@@ -411,7 +411,7 @@ namespace ODataProvider
 			return this.GetSupportLevel(OperationRank.Where) != SupportLevel.None;
 		}
 
-		public ItemList<object> GetRankElements(OperationRank rank)
+		public ValueList<object> GetRankElements(OperationRank rank)
 		{
 			return this.unsupported.ContainsKey(rank) ? this.unsupported.e(rank) : null;
 		}
@@ -489,7 +489,7 @@ namespace ODataProvider
 
 		private OperationRank pushdownLevel = OperationRank.Full;
 
-		private KeyValueMap<OperationRank, ItemList<object>> unsupported = new KeyValueMap<OperationRank, ItemList<object>>();
+		private KeyValueMap<OperationRank, ValueList<object>> unsupported = new KeyValueMap<OperationRank, ValueList<object>>();
 
 		private ResultInfo resultInfo = ResultInfo.None;
 	}

@@ -449,7 +449,7 @@ namespace ODataProvider
 			string result = builder.ToString();
 			return result;
 		}
-		public void OnRow(DataRow2 c)
+		public void OnRow(BuilderState c)
 		{
 			ResultRow row = ((IRowBuilder)c).O();
 			PendingErrors.Add(row);
@@ -524,7 +524,7 @@ namespace ODataProvider
 			///Update a single item when no batch was run.
 			if ((!(handled)))
 			{
-				DataRow2 item = context.CreateItem();
+				BuilderState item = context.CreateItem();
 				///Get name of the table
 				String internalTableName = null;
 				try
@@ -666,7 +666,7 @@ namespace ODataProvider
 			return c;
 		}
 		
-		public void OnRow(DataRow2 s)
+		public void OnRow(BuilderState s)
 		{
 			ResultRow row = ((IRowBuilder)s).O();
 			PendingErrors.Add(row);
@@ -786,7 +786,7 @@ namespace ODataProvider
 			string result = builder.ToString();
 			return result;
 		}
-		public void OnRow(DataRow2 c)
+		public void OnRow(BuilderState c)
 		{
 			ResultRow row = ((IRowBuilder)c).O();
 			PendingErrors.Add(row);
@@ -803,7 +803,7 @@ namespace ODataProvider
 		public SessionCookieSetter()
 		{
 		}
-		public void ApplySession(RequestContext context, DataRow2 input)
+		public void ApplySession(RequestContext context, BuilderState input)
 		{
 			this.Connection = (SharePointConnection2)context.GetContextProperty("connection");
 			((BusItemCaller)context).CallWithCallback(new SharePointCookieActivity(), input, this);
@@ -833,7 +833,7 @@ namespace ODataProvider
 			}
 			results.Clear();
 		}
-		public void OnRow(DataRow2 c)
+		public void OnRow(BuilderState c)
 		{
 			ResultRow row = ((IRowBuilder)c).O();
 			results.Add(row);
@@ -928,7 +928,7 @@ namespace ODataProvider
 
 			return result;
 		}
-		public void OnRow(DataRow2 c)
+		public void OnRow(BuilderState c)
 		{
 			ResultRow row = ((IRowBuilder)c).O();
 			PendingErrors.Add(row);
@@ -981,7 +981,7 @@ namespace ODataProvider
                 ///
                 /// Get member display name and login name.
                 ///
-                DataRow2 assignment = assignments.Items.K(i);
+                BuilderState assignment = assignments.Items.K(i);
                 RoleMemberReader reader = new RoleMemberReader();
                 if (!StringUtil.GD(assignment.Dk("MemberDeferred")))
                 {
@@ -1020,17 +1020,17 @@ namespace ODataProvider
 
         private sealed class ResultCollector : IResultHandler
         {
-            public void OnRow(DataRow2 c)
+            public void OnRow(BuilderState c)
             {
                 Items.Add(c);
             }
-            public ItemList2<DataRow2> Items = new ItemList2<DataRow2>();
+            public ItemList2<BuilderState> Items = new ItemList2<BuilderState>();
         }
         private sealed class RoleMemberReader : IResultHandler
         {
             public ResultRow Member;
 
-            public void OnRow(DataRow2 c)
+            public void OnRow(BuilderState c)
             {
                 pending.Add(c);
             }
@@ -1056,7 +1056,7 @@ namespace ODataProvider
                 long mask = 0;
                 foreach (Object binding in bindings)
                 {
-                    DataRow2 row = (DataRow2)binding;
+                    BuilderState row = (BuilderState)binding;
                     mask = mask | StringUtil.sU(row.Dk("PermissionLow"), 0L);
                 }
                 long value = mask;
