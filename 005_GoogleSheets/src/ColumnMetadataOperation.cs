@@ -16,7 +16,7 @@ namespace GoogleSheets {
 			return tag;
 		}
 
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure4(context);
 			Send();
 		}

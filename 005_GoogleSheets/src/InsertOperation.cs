@@ -14,7 +14,7 @@ namespace GoogleSheets {
 		protected internal string tableName;
 		protected internal bool singleRowResult=false;
 		public abstract void BuildRows();
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			ConfigureInsert(context);
 			ExecuteInsert();
 		}

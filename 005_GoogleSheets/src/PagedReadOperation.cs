@@ -17,7 +17,7 @@ namespace GoogleSheets {
 		protected internal bool clientSidePaging=false;
 		private bool sendRequest=true;
 		public abstract void BuildRequest();
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure3(context);
 			Send();
 		}

@@ -12,7 +12,7 @@ namespace GoogleSheets {
 		protected internal bool singleRowResult=false;
 		protected internal string tableName;
 		public abstract void BuildRows();
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			ConfigurePatch(context);
 			ExecutePatch();
 		}

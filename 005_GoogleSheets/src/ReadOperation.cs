@@ -7,7 +7,7 @@ namespace GoogleSheets {
 		protected internal int rowCount=0;
 		protected internal string nextRowsLink;
 		public abstract void BuildRequest();
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure7(context);
 			Send();
 		}

@@ -9,7 +9,7 @@ namespace GoogleSheets {
 		protected internal IList<TableDescriptor> schemaList=new ExpressionList<TableDescriptor>();
 		public abstract void BuildRequest();
 		public abstract void ProcessRow(JsonWriter row);
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure6(context);
 			Send();
 			WriteSchemaRows();

@@ -8,7 +8,7 @@ namespace GoogleSheets {
 		protected internal ExpressionList<TableDescriptor> schemas=new ExpressionList<TableDescriptor>();
 		public abstract void LoadSchemas();
 		public abstract void ProcessRow(JsonWriter row);
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure5(context);
 			SendRequest();
 			WriteSchemaRows();

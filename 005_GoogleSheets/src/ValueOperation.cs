@@ -4,7 +4,7 @@ namespace GoogleSheets {
 	/// </summary>
 	internal abstract class ValueOperation :SheetsConnection,IApiMethod{
 		public abstract void BuildRequest();
-		public virtual void Process(IRequestContext context) {
+		public override void Process(IRequestContext context) {
 			Configure2(context);
 			Send();
 		}

@@ -129,7 +129,7 @@ namespace GoogleSheets {
 			// Without EffectiveFormatBackgroundColor columns, plain values are read from the
 			// /values endpoint. With them, grid data is fetched, with a field mask limited to
 			// formatted values and background colours.
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/"+this.GetSpreadsheetId();
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/"+((SheetsConnection)this).GetSpreadsheetId();
 			this.CollectColorColumns();
 			this.L = SheetsConnection.CreatePipeline(this.colorColumns);
             if (this.colorColumns.B() == 0)

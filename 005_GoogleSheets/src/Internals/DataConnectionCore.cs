@@ -62,6 +62,33 @@ namespace GoogleSheets {
 			return dataAccess;
 		}
 
+		/// <summary>The tables the connection keeps in memory (sub-SELECT rows, LastResultInfo).</summary>
+		public ResultInfoReader v() {
+			lock (this) {
+				if (tempTables == null) tempTables = new ResultInfoReader();
+				return tempTables;
+			}
+		}
+		private ResultInfoReader tempTables;
+
+		/// <summary>The tables of a name, with the views when includeViews is set.</summary>
+		public TableInfoList I(string catalog, string schema, string table, bool includeViews) {
+			TableInfoList tables = X(catalog, schema, table);
+			if (includeViews) foreach (TableInfo view in GetViews(catalog, schema, table)) tables.Add(view);
+			return tables;
+		}
+
+		public TableInfoList X(string catalog, string schema, string table) { return new TableInfoList(GetTables(catalog, schema, table)); }
+
+		/// <summary>Whether statements go to the service as they are written (QueryPassthrough).</summary>
+		public bool qW() { return xx("QueryPassthrough", false); }
+
+		/// <summary>The key of the pool the connection's requests share: its user connection id.</summary>
+		public string qq() { return GetConnectionProperty("_userconnection"); }
+
+		/// <summary>Writes a line to the connection's log at a level.</summary>
+		public void xa(string text, int level) { GetLogger().Log(level, "", text); }
+
 		public bool IsOpen() { return open; }
 
 		public void Open() {

@@ -78,7 +78,7 @@ namespace GoogleSheets {
 			context.le();
 		}
 
-		private static HttpWebResponse Send(IRequestContext context) {
+		internal static HttpWebResponse Send(IRequestContext context) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.HY("url"));
 			request.Method = ErrorContext.YI(context.HY("requesttype"), "GET").ToUpperInvariant();
 			int timeout = ErrorContext.YD(context.HY("Timeout"), 0);

@@ -102,7 +102,7 @@ namespace GoogleSheets {
 			}
 		}
 
-		private static int DataType(string typeName) {
+		internal static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
 				case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;

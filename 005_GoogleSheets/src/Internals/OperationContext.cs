@@ -1,0 +1,312 @@
+using System;
+using EvdeFen.Sql;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The base of the connector's operations: Execute runs Process in a context and lets go of
+	/// what the run holds (Release). Configure takes from the context the input item (dbf), the
+	/// connection (u, shared as "connection"), the statement (l, shared as "query") and its table
+	/// (M), and makes the request settings (s) and the handlers (InitializeHandlers: the response
+	/// step L and the filter builder d). t and F send the request of the settings through a step:
+	/// t hands each row to a listener that takes rows, as the operation's output row; F pushes
+	/// the rows the step gives as the operation's own.
+	/// </summary>
+	internal abstract class OperationContext : IApiMethod {
+		protected internal IRequestContext P;
+		protected internal ConnectionHandle u;
+		protected internal JsonWriter dbf;
+		protected internal TableInfo2 dbg = new TableInfo2();
+		protected internal string dbh;
+		protected internal SheetsConnectorSetup dbi;
+		protected internal IApiMethod L;
+		protected internal IdColumnFilter d;
+		protected internal SqlParser l;
+		protected internal string M;
+		protected internal string N = "/";
+		protected internal string J = "get";
+		protected internal ExpressionList<JsonWriter> U = new ExpressionList<JsonWriter>();
+		protected internal RequestSettings s;
+
+		public void Execute(IRequestContext context) {
+			try {
+				Process(context);
+			} finally {
+				Release();
+			}
+		}
+
+		public virtual void Process(IRequestContext context) {
+			Configure(context);
+		}
+
+		public virtual void Configure(IRequestContext context) {
+			P = context;
+			dbf = context.lG();
+			u = context.Hb("connection") as ConnectionHandle;
+			l = context.Hb("query") as SqlParser;
+			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.Hr("table");
+			s = new RequestSettings();
+			InitializeHandlers();
+			if (d != null) d.SetTableName(M);
+		}
+
+		public virtual void InitializeHandlers() {
+		}
+
+		public virtual void Release() {
+		}
+
+		/// <summary>Sends the request of the settings through the step; each row it gives becomes the output row the listener takes.</summary>
+		protected internal void t(IApiMethod step, JsonWriter request, object listener, RequestSettings settings) {
+			WriteSettings(request, settings);
+			P.ae("OpSettings", settings);
+			IRowSource sink = listener as IRowSource;
+			P.xV(step, request, sink == null ? null : new RowForwarder(P, sink));
+		}
+
+		/// <summary>Sends the request of the settings through the step; its rows are pushed as the operation's.</summary>
+		protected internal void F(IApiMethod step, JsonWriter request, RequestSettings settings) {
+			WriteSettings(request, settings);
+			P.ae("OpSettings", settings);
+			foreach (JsonWriter row in P.ao(step, request)) {
+				ConnectionHelpers.CopyParameters(row, P.lM());
+				P.le();
+			}
+		}
+
+		/// <summary>Writes the URL, method and read paths of the settings into the request item, as the HTTP step reads them.</summary>
+		internal static void WriteSettings(JsonWriter request, RequestSettings settings) {
+			if (settings == null) return;
+			if (!ErrorContext.fY(settings.GetUrl())) request.YT("url", settings.GetUrl());
+			if (!ErrorContext.fY(settings.GetRequestType())) request.YT("requesttype", settings.GetRequestType());
+			if (request.HG("repeatelementxpath") == 0)
+				foreach (string path in settings.GetRepeatElements()) request.YT("repeatelementxpath#", path);
+			if (request.HG("aggregatepath") == 0)
+				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetAggregatePaths()) {
+					request.YT("aggregatepath#", path.Key);
+					request.YT("aggregatename#", path.Value);
+				}
+			if (request.HG("delimitedname") == 0)
+				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetDelimitedPaths()) {
+					request.YT("delimitedname#", path.Key);
+					request.YT("delimitedpath#", path.Value);
+				}
+		}
+
+		/// <summary>Makes each row of a step the operation's output row before its listener takes it.</summary>
+		private sealed class RowForwarder : IRowSource {
+			private readonly IRequestContext context;
+			private readonly IRowSource sink;
+			public RowForwarder(IRequestContext context, IRowSource sink) { this.context = context; this.sink = sink; }
+			public void ProcessRow(JsonWriter row) {
+				ConnectionHelpers.CopyParameters(row, context.lM());
+				sink.ProcessRow(row);
+			}
+		}
+	}
+
+	/// <summary>The setup of the connector an operation was made with (kept in dbi; nothing reads it yet).</summary>
+	internal sealed class SheetsConnectorSetup {
+	}
+
+	/// <summary>
+	/// The filter builder of the operations: B builds the statement's filters once (the Id filter
+	/// among them), j gives them by lower-case column name.
+	/// </summary>
+	internal class IdColumnFilter : SheetsQueryBuilder {
+		public void B() {
+			if (Conditions.B() == 0) BuildStatement();
+		}
+
+		public KeyIndexMap<string, FilterEntry> j() { return GetConditions(); }
+	}
+}
+
+namespace GoogleSheets {
+	/// <summary>
+	/// The tables a connection keeps in memory (the rows of a sub-SELECT, LastResultInfo): X makes
+	/// a table the current one, j gives the current table its columns (and empties it), R adds a
+	/// row to a table, p gives its rows and m tells whether a table of that name is kept.
+	/// </summary>
+	internal class ResultInfoReader {
+		private readonly KeyIndexMap<string, ExpressionList<JsonWriter>> rows = new KeyIndexMap<string, ExpressionList<JsonWriter>>(StringComparer.OrdinalIgnoreCase);
+		private readonly KeyIndexMap<string, ColumnInfo[]> columns = new KeyIndexMap<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
+		private string current;
+
+		public void X(string table) {
+			lock (this) {
+				current = table;
+				if (table != null && !rows.ContainsKey(table)) rows.R(table, new ExpressionList<JsonWriter>());
+			}
+		}
+
+		public void j(ColumnInfo[] tableColumns) {
+			lock (this) {
+				if (current == null) throw new InvalidOperationException("No table is chosen.");
+				columns.R(current, tableColumns);
+				rows.R(current, new ExpressionList<JsonWriter>());
+			}
+		}
+
+		public void R(string table, JsonWriter row) {
+			lock (this) {
+				if (!rows.ContainsKey(table)) rows.R(table, new ExpressionList<JsonWriter>());
+				rows.m(table).Add(row);
+			}
+		}
+
+		public bool m(string table) {
+			lock (this) return table != null && rows.ContainsKey(table);
+		}
+
+		public JsonWriter[] p(string table) {
+			lock (this) {
+				if (table == null || !rows.ContainsKey(table)) return new JsonWriter[0];
+				ExpressionList<JsonWriter> list = rows.m(table);
+				JsonWriter[] result = new JsonWriter[list.GetCount()];
+				for (int i = 0; i < result.Length; i++) result[i] = list.ItemAt(i);
+				return result;
+			}
+		}
+
+		public ColumnInfo[] GetColumns(string table) {
+			lock (this) return table != null && columns.ContainsKey(table) ? columns.m(table) : null;
+		}
+	}
+
+	/// <summary>
+	/// The operation a schema script calls by name (EXECUTEOPERATION): the input's Operation names
+	/// the sheet procedure or sign-in step to run; PrepareRequest adjusts the request first, and
+	/// each record the step gives goes through PrepareRecord before it is pushed.
+	/// </summary>
+	internal class SheetsOperation : IApiMethod {
+		protected internal virtual void PrepareRequest(JsonWriter request) {
+		}
+
+		protected internal virtual void PrepareRecord(JsonWriter record) {
+		}
+
+		public void Execute(IRequestContext context) {
+			JsonWriter request = context.lo();
+			ConnectionHelpers.CopyParameters(context.lG(), request);
+			PrepareRequest(request);
+			string name = request.Hr("Operation");
+			IApiMethod operation = Resolve(name, request);
+			if (operation == null)
+				throw new ApiException("500", "The operation [" + name + "] is not supported.");
+			foreach (JsonWriter record in context.ao(operation, request)) {
+				PrepareRecord(record);
+				ConnectionHelpers.CopyParameters(record, context.lM());
+				context.le();
+			}
+		}
+
+		private static IApiMethod Resolve(string name, JsonWriter request) {
+			if (ErrorContext.fY(name)) return null;
+			switch (name.ToLowerInvariant()) {
+				case "googleauthgetoauthauthorizationurl": return new OAuthUrlHandler();
+				case "googleauthgetoauthaccesstoken":
+					return ErrorContext.fY(request.Hr("code")) && !ErrorContext.fY(request.Hr("refreshToken")) ? (IApiMethod)new TokenRefreshHandler() : new OAuthConnectHandler();
+				case "googlesheetaddsheet": return new AddSheetAction();
+				case "googlesheetdeletesheet": return new DeleteSheetAction();
+				case "googlesheetcopysheet": return new CopySheetAction();
+				case "googlesheetupdatesheet": return new RenameSheetAction();
+				case "googlesheetformatrange": return new FormatRangeAction();
+			}
+			return null;
+		}
+	}
+}
+
+namespace GoogleSheets {
+	/// <summary>The event of a connection whose entries were let go: the run's log takes its id.</summary>
+	internal class ConnectionIdEvent : IApiMethod {
+		public void Execute(IRequestContext context) {
+			context.aG("connectionid", context.HY("connectionid"));
+		}
+	}
+
+	/// <summary>
+	/// Reads a schema file a user gives for a table (A gives its text) and its columns and inputs
+	/// (R): each attr element is a row of type data, each input element one of type input; the
+	/// element's name, xs:type, desc, key, readonly, columnsize, required, references and values
+	/// are written as info: entries, other: entries as they are.
+	/// </summary>
+	internal class MetadataReader {
+		private static readonly System.Text.RegularExpressions.Regex Element = new System.Text.RegularExpressions.Regex("<(attr|input)\\s([^>]*?)/?>", System.Text.RegularExpressions.RegexOptions.Singleline);
+		private static readonly System.Text.RegularExpressions.Regex Pair = new System.Text.RegularExpressions.Regex("([\\w:#.]+)\\s*=\\s*(?:\"([^\"]*)\"|'([^']*)')", System.Text.RegularExpressions.RegexOptions.Singleline);
+		private readonly ConnectionHandle connection;
+
+		public MetadataReader(ConnectionHandle connection, object options) { this.connection = connection; }
+
+		public string A(string file) { return System.IO.File.ReadAllText(Environment.ExpandEnvironmentVariables(file)); }
+
+		public System.Collections.Generic.IList<JsonWriter> R(string script) {
+			System.Collections.Generic.List<JsonWriter> rows = new System.Collections.Generic.List<JsonWriter>();
+			foreach (System.Text.RegularExpressions.Match element in Element.Matches(script ?? "")) {
+				JsonWriter row = new JsonWriter();
+				row.YT("info:type", element.Groups[1].Value == "attr" ? "data" : "input");
+				foreach (System.Text.RegularExpressions.Match pair in Pair.Matches(element.Groups[2].Value)) {
+					string name = pair.Groups[1].Value;
+					string value = System.Net.WebUtility.HtmlDecode(pair.Groups[2].Success ? pair.Groups[2].Value : pair.Groups[3].Value);
+					switch (name.ToLowerInvariant()) {
+						case "name": row.YT("info:name", value); break;
+						case "xs:type": row.YT("info:datatype", value); break;
+						case "desc": row.YT("info:description", value); break;
+						case "key": row.YT("info:iskey", value); break;
+						case "readonly": row.YT("info:isreadonly", value); break;
+						case "columnsize": row.YT("info:columnsize", value); break;
+						case "required": row.YT("info:required", value); break;
+						case "references": row.YT("info:references", value); break;
+						case "values": row.YT("info:values", value); break;
+						default: row.YT(name, value); break;
+					}
+				}
+				rows.Add(row);
+			}
+			return rows;
+		}
+	}
+
+	internal static partial class ConnectionHelpers {
+		/// <summary>A value without its currency symbols (and the white space they leave).</summary>
+		public static string StripCurrencySymbols(string value) {
+			if (value == null) return null;
+			System.Text.StringBuilder text = new System.Text.StringBuilder(value.Length);
+			foreach (char c in value)
+				if (char.GetUnicodeCategory(c) != System.Globalization.UnicodeCategory.CurrencySymbol) text.Append(c);
+			return text.ToString().Trim();
+		}
+
+		/// <summary>
+		/// A value to write to a cell: a date and time in ISO form (2024-01-31T10:20:00) is written
+		/// the way a sheet reads a date it is given (2024-01-31 10:20:00); other values stay.
+		/// </summary>
+		public static string FormatDate(JsonWriter settings, string value) {
+			DateTime date;
+			if (value != null && value.Length >= 19 && value[10] == 'T' &&
+				DateTime.TryParse(value, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.RoundtripKind, out date))
+				return date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
+			return value;
+		}
+
+		/// <summary>The row an UPDATE writes: each SET column with its value, and the key column with the key value.</summary>
+		public static JsonWriter[] BuildRowParams(SqlParser parser, string keyName, string keyValue) {
+			JsonWriter row = new JsonWriter();
+			SqlCollectionEnum<SqlColumn> columns = parser.GetStatement().GetColumns().GetEnumerator();
+			try {
+				while (columns.MoveNext()) {
+					SqlColumn column = columns.Current;
+					if (column.GetValueExpr() == null) continue;
+					ComparisonOperand operand = new ComparisonOperand();
+					SqlApiHelpers.ApplyValueFilter((SqlValueExpression)column.GetValueExpr(), operand);
+					row.YT(column.GetColumnName(), operand.i);
+				}
+			} finally {
+				columns.Dispose();
+			}
+			row.YT(keyName, keyValue);
+			return new JsonWriter[] { row };
+		}
+	}
+}

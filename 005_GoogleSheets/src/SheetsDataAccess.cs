@@ -1,0 +1,363 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Text.RegularExpressions;
+using EvdeFen.Sql;
+using RequestParameters = SharePointProvider.RequestParameters;
+
+namespace GoogleSheets {
+	internal static partial class ConnectionHelpers {
+		/// <summary>The data-access chain of a connection: the connector's own access at its bottom.</summary>
+		public static IDataAccess CreateDataAccess(IDataConnection connection, DataAccessOptions options, IDataAccess next) {
+			return new SheetsDataAccess(connection, next);
+		}
+	}
+
+	/// <summary>
+	/// The bottom of the data-access chain: it runs the operations registered in
+	/// ConnectorConfiguration. The sheets of the spreadsheets are tables (LISTTABLES), their columns
+	/// come from LISTCOLUMNS, and a statement on a sheet runs the operation of its kind (SELECT,
+	/// INSERT, UPDATE, DELETE). The connector's own tables and procedures (SchemaRegistry) run
+	/// their script: the part for the statement's method is read in order, mirorel:set puts an
+	/// input, mirorel:call runs the operation named by op, whose rows are the result. The input of
+	/// an operation holds the connection's settings, the statement's equality criteria and the
+	/// procedure's parameters; the context shares the connection, the statement and a state store.
+	/// </summary>
+	internal class SheetsDataAccess : ProxyIDataAccess {
+		private static readonly Regex Step = new Regex("<mirorel:(set|call)\\s([^>]*?)/?>", RegexOptions.Singleline);
+		private static readonly Regex Pair = new Regex("([\\w:#.]+)\\s*=\\s*(?:\"([^\"]*)\"|'([^']*)')", RegexOptions.Singleline);
+		private readonly ConnectionHandle connection;
+		private readonly SchemaRegistry scripts = SchemaRegistry.ForGoogleSheets();
+		private TableInfo[] tables;
+		private readonly Dictionary<string, ColumnInfo[]> columns = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
+
+		public SheetsDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) {
+			this.connection = connection as ConnectionHandle;
+		}
+
+		public override DbOption GetDbOption() { return ConnectorConfiguration.optionBuilder.Build(); }
+
+		public override void TestConnection() { Run("MELMETRO.GOOGLESHEETSADOOPS.TESTCONNECTION", Input(), null); }
+
+		public override void Reset() {
+			lock (this) { tables = null; columns.Clear(); }
+		}
+
+		public override TableInfo[] GetTables(string catalog, string schema, string table) {
+			TableInfo[] all;
+			lock (this) {
+				if (tables == null) tables = ListTables();
+				all = tables;
+			}
+			if (ErrorContext.fY(table)) return all;
+			List<TableInfo> found = new List<TableInfo>();
+			foreach (TableInfo info in all) if (string.Equals(info.GetTableName(), table, StringComparison.OrdinalIgnoreCase)) found.Add(info);
+			return found.ToArray();
+		}
+
+		public override TableInfo[] GetViews(string catalog, string schema, string view) { return new TableInfo[0]; }
+
+		private TableInfo[] ListTables() {
+			List<TableInfo> list = new List<TableInfo>();
+			foreach (string name in scripts.GetSchemaNames()) {
+				if (!name.EndsWith(".RSD")) continue;
+				string script = scripts.GetSchema(name);
+				string title = Info(script, "title") ?? name.Substring(0, name.Length - 4);
+				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), title, title.StartsWith("sys_", StringComparison.OrdinalIgnoreCase) ? "SYSTEM TABLE" : "TABLE", null, Info(script, "description"), false, null));
+			}
+			foreach (JsonWriter row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTTABLES", Input(), null)) {
+				string name = row.Hr("TableName");
+				if (ErrorContext.fY(name)) continue;
+				Hashtable extra = new Hashtable(StringComparer.OrdinalIgnoreCase);
+				foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra[key] = row.Hr(key);
+				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), name, "TABLE", null, row.Hr("Description"), false, extra));
+			}
+			return list.ToArray();
+		}
+
+		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) {
+			if (ErrorContext.fY(table)) return new ColumnInfo[0];
+			lock (this) {
+				ColumnInfo[] found;
+				if (columns.TryGetValue(table, out found)) return found;
+			}
+			ColumnInfo[] result;
+			string script = scripts.GetSchema(table + ".RSD");
+			if (script != null) {
+				result = ScriptColumns(table, script, "data");
+			} else {
+				JsonWriter input = Input();
+				input.YT("table", table);
+				input.YT("TableName", table);
+				List<ColumnInfo> list = new List<ColumnInfo>();
+				foreach (JsonWriter row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
+					if (ErrorContext.fY(row.Hr("ColumnName"))) continue;
+					RequestParameters extra = new RequestParameters();
+					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.Hr(key));
+					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), row.Hr("ColumnSize"),
+						ErrorContext.YD(row.Hr("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.Hr("DataTypeName"), "string"), ErrorContext.Ys(row.Hr("IsKey"), false), true, null,
+						row.Hr("Description"), null, null, ErrorContext.Ys(row.Hr("IsReadOnly"), false), extra, false));
+				}
+				result = list.ToArray();
+			}
+			lock (this) columns[table] = result;
+			return result;
+		}
+
+		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
+			List<SpInfo> list = new List<SpInfo>();
+			foreach (string name in scripts.GetSchemaNames()) {
+				if (!name.EndsWith(".MIROREL")) continue;
+				string script = scripts.GetSchema(name);
+				string title = Info(script, "title") ?? name.Substring(0, name.Length - 8);
+				if (!ErrorContext.fY(procedure) && !string.Equals(title, procedure, StringComparison.OrdinalIgnoreCase)) continue;
+				list.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), title, "PROCEDURE", Info(script, "desc") ?? Info(script, "description"), null));
+			}
+			return list.ToArray();
+		}
+
+		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) {
+			string script = scripts.GetSchema(procedure + ".MIROREL");
+			List<SpParameterInfo> list = new List<SpParameterInfo>();
+			if (script == null) return list.ToArray();
+			foreach (JsonWriter row in new MetadataReader(connection, null).R(script)) {
+				if (!StringHelper.K(row.Hr("info:type"), "input")) continue;
+				string type = ErrorContext.YI(row.Hr("info:datatype"), "string");
+				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.Hr("info:name"), 1,
+					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.Ys(row.Hr("info:required"), false), type, row.Hr("info:description"), null));
+			}
+			return list.ToArray();
+		}
+
+		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior) {
+			SqlParser query = sqlQuery.GetQuery();
+			JsonWriter input = Input();
+			if (parameters != null)
+				foreach (QueryParameter p in parameters)
+					if (p.GetOriginalValue() != null) input.YT(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
+			if (query.IsStoredProcedure()) {
+				string name = query.GetExec().GetSPName();
+				string script = scripts.GetSchema(name + ".MIROREL");
+				if (script == null) throw new ApiException("", "The stored procedure [" + name + "] does not exist.");
+				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
+			}
+			string table = query.GetStatement().GetTableName();
+			string tableScript = scripts.GetSchema(table + ".RSD");
+			Criteria(query.GetStatement().GetCriteria(), input);
+			List<JsonWriter> rows;
+			if (tableScript != null) {
+				rows = RunScript(tableScript, MethodOf(query.GetStatementType()), input, query);
+			} else {
+				if (ExecutionModes.A(behavior) && query.GetStatementType() == StatementType.SELECT)
+					return new RowResultSet(GetColumns(null, null, table), new List<JsonWriter>());
+				rows = RunStatement(query, input);
+			}
+			if (query.GetStatementType() != StatementType.SELECT) {
+				long affected = 0;
+				foreach (JsonWriter row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
+				return new RowCountResultSet(affected);
+			}
+			return new RowResultSet(GetColumns(null, null, table), rows);
+		}
+
+		/// <summary>A statement on a sheet: its operation runs until it gives no more rows (a SELECT reads page after page from the iterator it keeps).</summary>
+		private List<JsonWriter> RunStatement(SqlParser query, JsonWriter input) {
+			string name;
+			switch (query.GetStatementType()) {
+				case StatementType.INSERT: name = "INSERT"; break;
+				case StatementType.UPDATE: name = "UPDATE"; break;
+				case StatementType.DELETE: name = "DELETE"; break;
+				default: name = "SELECT"; break;
+			}
+			StateStore store = new StateStore();
+			List<JsonWriter> rows = new List<JsonWriter>();
+			while (true) {
+				JsonWriter[] page = Run("MELMETRO.GOOGLESHEETSADOOPS." + name, Copy(input), query, store);
+				rows.AddRange(page);
+				if (name != "SELECT" || page.Length == 0 || store.ar("ITERATOR") == null) break;
+			}
+			return rows;
+		}
+
+		private List<JsonWriter> RunScript(string script, string method, JsonWriter input, SqlParser query) {
+			string part = Part(script, method);
+			List<JsonWriter> rows = new List<JsonWriter>();
+			foreach (Match step in Step.Matches(part)) {
+				Dictionary<string, string> a = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+				foreach (Match p in Pair.Matches(step.Groups[2].Value))
+					a[p.Groups[1].Value] = p.Groups[2].Success ? p.Groups[2].Value : p.Groups[3].Value;
+				string value;
+				if (step.Groups[1].Value == "set" && a.TryGetValue("attr", out value)) {
+					string name = value.StartsWith("_input.") ? value.Substring(7) : value;
+					string setValue;
+					a.TryGetValue("value", out setValue);
+					if (!value.StartsWith("_input.") || ErrorContext.fY(input.Hr(name))) input.YT(name, setValue ?? "");
+				} else if (step.Groups[1].Value == "call" && a.TryGetValue("op", out value)) {
+					rows.AddRange(Run(OperationKey(value), Copy(input), query));
+				}
+			}
+			return rows;
+		}
+
+		/// <summary>"googlesheetsadoListSheets" is MELMETRO.GOOGLESHEETSADOOPS.LISTSHEETS, "coreCreateSchema" COREOPS.CREATESCHEMA.</summary>
+		private static string OperationKey(string op) {
+			if (op.StartsWith("googlesheetsado", StringComparison.OrdinalIgnoreCase))
+				return "MELMETRO.GOOGLESHEETSADOOPS." + op.Substring("googlesheetsado".Length).ToUpperInvariant();
+			if (op.StartsWith("core", StringComparison.OrdinalIgnoreCase))
+				return "COREOPS." + op.Substring(4).ToUpperInvariant();
+			return op.ToUpperInvariant();
+		}
+
+		private JsonWriter[] Run(string key, JsonWriter input, SqlParser query) { return Run(key, input, query, new StateStore()); }
+
+		private JsonWriter[] Run(string key, JsonWriter input, SqlParser query, StateStore store) {
+			Type type = null;
+			if (ConnectorConfiguration.operations.ContainsKey(key)) type = ConnectorConfiguration.operations.m(key);
+			else if (ConnectorConfiguration.fallbackOperations != null && ConnectorConfiguration.fallbackOperations.ContainsKey(key)) type = ConnectorConfiguration.fallbackOperations.m(key);
+			if (type == null) throw new ApiException("", "The operation [" + key + "] does not exist.");
+			RequestContext context = new RequestContext(input);
+			context.ae("connection", connection);
+			if (query != null) context.ae("query", query);
+			context.ae("StateStore", store);
+			((IApiMethod)Activator.CreateInstance(type)).Execute(context);
+			return context.GetRows();
+		}
+
+		/// <summary>The input of an operation: the connection's settings, with the defaults the requests need.</summary>
+		private JsonWriter Input() {
+			JsonWriter input = new JsonWriter();
+			foreach (string name in connection.ListConnectionPropertyNames()) input.YT(name, connection.GetConnectionProperty(name));
+			Default(input, "Header", "true");
+			Default(input, "Orientation", "ROWS");
+			Default(input, "ValueRenderOption", "FORMATTED_VALUE");
+			Default(input, "ValueInputOption", "USER_ENTERED");
+			Default(input, "DateTimeRenderOption", "FORMATTED_STRING");
+			Default(input, "authtoken", connection.GetConnectionProperty("OAuthAccessToken"));
+			return input;
+		}
+
+		private static void Default(JsonWriter input, string name, string value) {
+			if (ErrorContext.fY(input.Hr(name)) && value != null) input.YT(name, value);
+		}
+
+		private static JsonWriter Copy(JsonWriter input) {
+			JsonWriter copy = new JsonWriter();
+			ConnectionHelpers.CopyParameters(input, copy);
+			return copy;
+		}
+
+		/// <summary>The columns of a script: its attr elements (kind "data") or the outputs of a procedure (kind "output").</summary>
+		private ColumnInfo[] ScriptColumns(string table, string script, string kind) {
+			List<ColumnInfo> list = new List<ColumnInfo>();
+			if (kind == "output") {
+				foreach (Match m in Regex.Matches(Info(script, null) ?? "", "<output\\s[^>]*?name=['\"]([^'\"]*)['\"]"))
+					list.Add(new ColumnInfo(m.Groups[1].Value, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+				return list.ToArray();
+			}
+			foreach (JsonWriter row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
+				if (!StringHelper.K(row.Hr("info:type"), kind)) continue;
+				RequestParameters extra = new RequestParameters();
+				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
+				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), row.Hr("info:columnsize"), list.Count,
+					ErrorContext.YI(row.Hr("info:datatype"), "string"), ErrorContext.Ys(row.Hr("info:iskey"), false), true, null, row.Hr("info:description"), null, null,
+					ErrorContext.Ys(row.Hr("info:isreadonly"), false), extra, false));
+			}
+			return list.ToArray();
+		}
+
+		/// <summary>An attribute of the script's info element (null: the info element's text itself).</summary>
+		private static string Info(string script, string attribute) {
+			Match info = Regex.Match(script, "<mirorel:info\\s([^>]*)>(.*?)</mirorel:info>", RegexOptions.Singleline);
+			if (!info.Success) return null;
+			if (attribute == null) return info.Groups[2].Value;
+			Match m = Regex.Match(info.Groups[1].Value, attribute + "\\s*=\\s*\"([^\"]*)\"");
+			return m.Success ? System.Net.WebUtility.HtmlDecode(m.Groups[1].Value) : null;
+		}
+
+		private static string MethodOf(StatementType type) {
+			switch (type) {
+				case StatementType.INSERT: return "POST";
+				case StatementType.UPDATE: return "MERGE";
+				case StatementType.DELETE: return "DELETE";
+				default: return "GET";
+			}
+		}
+
+		/// <summary>The script part for the method (a procedure's script is one part).</summary>
+		private static string Part(string script, string method) {
+			if (method == null) return Regex.Replace(script, "<mirorel:info\\s.*?</mirorel:info>", "", RegexOptions.Singleline);
+			Match m = Regex.Match(script, "<mirorel:script\\s+method=\"" + method + "\"\\s*>(.*?)</mirorel:script>", RegexOptions.Singleline);
+			if (!m.Success) throw new ApiException("", "The operation is not supported on this table.");
+			return m.Groups[1].Value;
+		}
+
+		/// <summary>Column = value criteria joined by AND become inputs under the column's name.</summary>
+		private static void Criteria(SqlExpression expression, JsonWriter input) {
+			SqlCondition condition = expression as SqlCondition;
+			if (condition != null) {
+				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
+					Criteria(condition.GetLeft(), input);
+					Criteria(condition.GetRight(), input);
+				}
+				return;
+			}
+			SqlCriteria criteria = expression as SqlCriteria;
+			if (criteria == null || criteria.GetOperator() != ComparisonType.EQUAL) return;
+			SqlColumn column = criteria.GetLeft() as SqlColumn;
+			SqlExpression value = criteria.GetRight();
+			if (column == null) {
+				column = criteria.GetRight() as SqlColumn;
+				value = criteria.GetLeft();
+			}
+			if (column == null || column is SqlFormulaColumn || value is SqlColumn || value == null) return;
+			SqlValue v = value.Evaluate();
+			if (v.GetValueType() != SqlValueType.NULL) input.YT(column.GetColumnName(), v.GetValueAsString(""));
+		}
+	}
+
+	/// <summary>
+	/// Rows of an operation as a result set: a column's value is the row's value under the
+	/// column's name, read as the column's type.
+	/// </summary>
+	internal class RowResultSet : IResultSet {
+		private readonly ColumnInfo[] columns;
+		private readonly List<JsonWriter> rows;
+		private int index = -1;
+
+		public RowResultSet(ColumnInfo[] columns, List<JsonWriter> rows) {
+			this.columns = columns;
+			this.rows = rows;
+		}
+
+		public bool Previous() { if (index < 0) return false; index--; return index >= 0; }
+		public bool Next() { if (index < rows.Count) index++; return index < rows.Count; }
+		public bool Absolute(int row) { index = row - 1; return index >= 0 && index < rows.Count; }
+		public void Close() { index = rows.Count; }
+		public ColumnInfo[] GetMetadata() { return columns; }
+		public int GetColumnCount() { return columns.Length; }
+		public int GetRowsAffected() { return -1; }
+		public void AddNextPageWatcher(INextPageWatcher watcher) { }
+
+		public object GetValue(int colIndex) { return GetValue(colIndex, columns[colIndex].GetDataType()); }
+
+		public object GetValue(int colIndex, int dataType) {
+			string text = rows[index].Hr(columns[colIndex].GetColumnName());
+			if (text == null) return null;
+			try {
+				switch (dataType) {
+					case ColumnInfo.DATA_TYPE_BOOLEAN: return ErrorContext.Ys(text, false);
+					case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
+					case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
+					case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
+					case ColumnInfo.DATA_TYPE_DECIMAL: return decimal.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
+					case ColumnInfo.DATA_TYPE_DATE:
+					case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture);
+					default: return text;
+				}
+			} catch (FormatException) {
+				return text;
+			}
+		}
+	}
+}

@@ -1,0 +1,272 @@
+using System;
+using System.Text;
+using EvdeFen.Sql;
+
+namespace GoogleSheets {
+	/// <summary>
+	/// INSERT into a sheet: the row of the statement's values (or each row of a sub-SELECT) is
+	/// appended after the sheet's last row, one cell a column in the column's place.
+	/// </summary>
+	internal class InsertRowsOperation : InsertOperation {
+		private readonly ExpressionList<JsonWriter> rowsToSend = new ExpressionList<JsonWriter>();
+
+		public override void BuildRows() {
+			this.d.B();
+			JsonWriter row = new JsonWriter();
+			JsonEnumerator keys = this.d.j().n();
+			while (keys.HS()) {
+				FilterEntry entry = this.d.j().m((string)keys.HQ());
+				row.YT(entry.GetKey(), entry.GetValue());
+			}
+			this.HandleRows(new JsonWriter[] { row });
+		}
+
+		public override void HandleRows(JsonWriter[] rows) {
+			if (rows != null) foreach (JsonWriter row in rows) rowsToSend.Add(row);
+			BatchBuilder batch = new BatchBuilder();
+			batch.h("/json/majorDimension", ErrorContext.YI(dbf.Hr("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
+			int index = 0;
+			foreach (JsonWriter row in rowsToSend) {
+				foreach (string column in row.HP()) {
+					if (ErrorContext.YP(column, "Id")) continue;
+					string value = row.Hr(column);
+					if (value == null) continue;
+					batch.h("/json/values[" + index + "][" + this.GetColumnOrdinal(column) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
+				}
+				index++;
+			}
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.fV("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
+			dbf.YT("postdata", batch.ToString());
+			dbf.YT("header", "false");
+			J = "POST";
+			N = "/json/updates";
+			singleRowResult = true;
+		}
+
+		public override void InsertRow(JsonWriter row) {
+			pendingRows.Add(row);
+		}
+
+		public override void FlushRows(JsonWriter row) {
+			U.Add(row);
+		}
+	}
+
+	/// <summary>
+	/// DELETE from a sheet: the rows of the statement's Id (or of each row of a sub-SELECT) are
+	/// removed from the sheet, the rows below moving up.
+	/// </summary>
+	internal class DeleteRowsOperation : SheetsDeleteCommand {
+		public override void DeleteAllRows() {
+			this.d.B();
+			if (!this.d.j().ContainsKey("id"))
+				throw new ApiException("400", "A DELETE must name the Id of the row to delete.");
+			BuildDelete(new string[] { this.d.j().m("id").q() });
+			ReportSingleRow = true;
+		}
+
+		public override void DeleteRows(JsonWriter[] rows) {
+			ExpressionList<string> ids = new ExpressionList<string>();
+			if (rows != null) foreach (JsonWriter row in rows) { ids.Add(row.Hr("id")); ResultRows.Add(row); }
+			BuildDelete(ids.ToArray());
+		}
+
+		/// <summary>One deleteDimension request an id, the highest first so the others keep their place.</summary>
+		private void BuildDelete(string[] ids) {
+			int[] places = new int[ids.Length];
+			for (int i = 0; i < ids.Length; i++) places[i] = ErrorContext.PM(ids[i]);
+			Array.Sort(places);
+			Array.Reverse(places);
+			string dimension = ErrorContext.YP(dbf.Hr("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
+			BatchBuilder batch = new BatchBuilder();
+			for (int i = 0; i < places.Length; i++) {
+				string path = "/json/requests[" + i + "]/deleteDimension/range/";
+				batch.h(path + "sheetId", GetSheetId(), CategoryCatalog<CategoryKind>.y);
+				batch.h(path + "dimension", dimension, CategoryCatalog<CategoryKind>.G);
+				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.y);
+				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.y);
+			}
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "?key=" + dbf.Hr("APIKey"));
+			dbf.YT("postdata", batch.ToString());
+			dbf.YT("header", "false");
+			J = "POST";
+			N = "/json/";
+		}
+
+		public override void DeleteRow(JsonWriter row) {
+		}
+	}
+
+	/// <summary>
+	/// The columns of a sheet (LISTCOLUMNS): the first RowScanDepth rows are read and the schema
+	/// step names the columns from the header row and types them from the cells; a schema file
+	/// the user gives for the table adds its own columns.
+	/// </summary>
+	internal class DefineTableOperation : ColumnMetadataOperation {
+		public override void BuildRequest() {
+			ResultStep step = new ResultStep();
+			SheetsConnection.AddStandardHandlers(null, step);
+			step.L(new SchemaRowProcessor());
+			this.L = step;
+			dbf.YT("TableName", M);
+			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(dbf);
+			N = "/json/values";
+		}
+
+		public override void ProcessRow(JsonWriter row) {
+			P.le();
+		}
+	}
+
+	/// <summary>
+	/// The sheets of a spreadsheet (the Sheets table): one row a sheet, with the spreadsheet's id
+	/// and name and the sheet's properties.
+	/// </summary>
+	internal class ListSpreadsheetsOperation2 : SheetsConnection, IApiMethod {
+		public override void Process(IRequestContext context) {
+			Configure(context);
+			string id = ErrorContext.YI(dbf.Hr("spreadsheetid"), "");
+			if (id.Length == 0) {
+				string[] ids = ErrorContext.KY(ErrorContext.YI(u == null ? null : u.GetConnectionProperty("Spreadsheet"), ""), ",");
+				foreach (string one in ids) if (!ErrorContext.fY(one)) List(one.Trim());
+				return;
+			}
+			List(id);
+		}
+
+		private void List(string spreadsheetId) {
+			JsonWriter request = P.lo();
+			ConnectionHelpers.CopyParameters(dbf, request);
+			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
+			request.YT("requesttype", "GET");
+			string body = SheetsHttp.Get(P, request);
+			System.Xml.Linq.XElement root = SheetsHttp.Parse(body);
+			string title = SheetsHttp.Text(root, "properties", "title");
+			foreach (System.Xml.Linq.XElement sheet in SheetsHttp.Items(root, "sheets")) {
+				P.ar("SpreadsheetId", SheetsHttp.Text(root, "spreadsheetId"));
+				P.ar("SpreadsheetName", title);
+				P.ar("SheetId", SheetsHttp.Text(sheet, "properties", "sheetId"));
+				P.ar("SheetName", SheetsHttp.Text(sheet, "properties", "title"));
+				P.ar("SheetIndex", SheetsHttp.Text(sheet, "properties", "index"));
+				P.ar("SheetType", SheetsHttp.Text(sheet, "properties", "sheetType"));
+				P.ar("RowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "rowCount"));
+				P.ar("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
+				P.ar("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
+				P.ar("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
+				P.le();
+			}
+		}
+	}
+
+	/// <summary>
+	/// CreateSchema: writes the schema file of a table (its columns as attr elements, and the
+	/// operations its statements call) to FileName; Result tells Success.
+	/// </summary>
+	internal class CreateSchemaOperation : IApiMethod {
+		public void Execute(IRequestContext context) {
+			string table = context.HY("TableName");
+			string file = context.HY("FileName");
+			if (ErrorContext.fY(table) || ErrorContext.fY(file))
+				throw new ApiException("400", "TableName and FileName are required.");
+			ColumnInfo[] columns = SqlApiHelpers.ListColumnsForTable(context, table);
+			StringBuilder script = new StringBuilder();
+			script.Append("<mirorel:script xmlns:mirorel=\"http://www.melmetro.com/ns/rsbscript/2\" xmlns:xs=\"http://www.melmetro.com/ns/rsbscript/2/xs\" xmlns:other=\"http://www.melmetro.com/ns/rsbscript/2/other\">\n");
+			script.Append("  <mirorel:info title=\"").Append(Escape(table)).Append("\">\n");
+			foreach (ColumnInfo column in columns) {
+				script.Append("    <attr name=\"").Append(Escape(column.GetColumnName())).Append("\" xs:type=\"").Append(Escape(ColumnFactory.A(column.GetDataType()))).Append("\"");
+				if (column.GetIsKey()) script.Append(" key=\"true\"");
+				if (column.GetIsReadonly()) script.Append(" readonly=\"true\"");
+				foreach (string name in column.ListExtraInfoNames())
+					if (name.StartsWith("other:", StringComparison.OrdinalIgnoreCase))
+						script.Append(" ").Append(name).Append("=\"").Append(Escape(column.GetExtraInfo(name))).Append("\"");
+				script.Append(" />\n");
+			}
+			script.Append("  </mirorel:info>\n");
+			Method(script, "GET", context.HY("getop"));
+			Method(script, "POST", context.HY("postop"));
+			Method(script, "MERGE", context.HY("mergeop"));
+			Method(script, "DELETE", context.HY("deleteop"));
+			script.Append("</mirorel:script>\n");
+			System.IO.File.WriteAllText(Environment.ExpandEnvironmentVariables(file), script.ToString());
+			context.ar("Result", "Success");
+			context.le();
+		}
+
+		private static void Method(StringBuilder script, string method, string op) {
+			if (ErrorContext.fY(op)) return;
+			script.Append("  <mirorel:script method=\"").Append(method).Append("\">\n    <mirorel:call op=\"").Append(Escape(op)).Append("\">\n      <mirorel:push/>\n    </mirorel:call>\n  </mirorel:script>\n");
+		}
+
+		private static string Escape(string text) { return System.Security.SecurityElement.Escape(text ?? ""); }
+	}
+
+	/// <summary>
+	/// Lists Drive files (the spreadsheets and folders the tables come from): GET
+	/// {HostName}/drive/v3/files with the query, page size and page token of the input; one row a
+	/// file (id, name, mimetype, parents), the last one carrying NextPageToken while there are more.
+	/// </summary>
+	internal class ListResourcesOperation : IApiMethod {
+		public void Execute(IRequestContext context) {
+			string host = ErrorContext.YI(context.HY("HostName"), "https://www.googleapis.com").TrimEnd('/');
+			int limit = ErrorContext.YD(context.HY("Limit"), -1);
+			StringBuilder url = new StringBuilder(host).Append("/drive/v3/files?fields=").Append(Uri.EscapeDataString("nextPageToken,files(id,name,mimeType,parents)"));
+			url.Append("&pageSize=").Append(0 < limit && limit < 1000 ? limit : 1000);
+			string query = context.HY("Query");
+			if (!ErrorContext.Ys(context.HY("ShowTrashedFiles"), false))
+				query = ErrorContext.fY(query) ? "trashed=false" : "(" + query + ") and trashed=false";
+			url.Append("&q=").Append(Uri.EscapeDataString(query));
+			if (!ErrorContext.fY(context.HY("NextPageToken"))) url.Append("&pageToken=").Append(Uri.EscapeDataString(context.HY("NextPageToken")));
+			JsonWriter request = context.lo();
+			ConnectionHelpers.CopyParameters(context.lG(), request);
+			request.YT("url", url.ToString());
+			request.YT("requesttype", "GET");
+			if (ErrorContext.fY(request.Hr("authtoken"))) request.YT("authtoken", context.HY("OAuthAccessToken"));
+			System.Xml.Linq.XElement root = SheetsHttp.Parse(SheetsHttp.Get(context, request));
+			string next = SheetsHttp.Text(root, "nextPageToken");
+			System.Collections.Generic.List<System.Xml.Linq.XElement> files = new System.Collections.Generic.List<System.Xml.Linq.XElement>(SheetsHttp.Items(root, "files"));
+			for (int i = 0; i < files.Count && (limit < 0 || i < limit); i++) {
+				context.ar("id", SheetsHttp.Text(files[i], "id"));
+				context.ar("name", SheetsHttp.Text(files[i], "name"));
+				context.ar("mimetype", SheetsHttp.Text(files[i], "mimeType"));
+				foreach (System.Xml.Linq.XElement parent in SheetsHttp.Items(files[i], "parents")) context.ar("parents#", parent.Value);
+				if (i == files.Count - 1 && !ErrorContext.fY(next)) context.ar("NextPageToken", next);
+				context.le();
+			}
+		}
+	}
+
+	/// <summary>A JSON request through the HTTP step's settings (token, proxy, certificate), its body read as an element tree.</summary>
+	internal static class SheetsHttp {
+		public static string Get(IRequestContext context, JsonWriter request) {
+			RequestContext call = new RequestContext(request);
+			System.Net.HttpWebResponse response = HttpResponseHandler.Send(call);
+			string body;
+			using (System.IO.StreamReader reader = new System.IO.StreamReader(response.GetResponseStream(), Encoding.UTF8)) body = reader.ReadToEnd();
+			response.Close();
+			if ((int)response.StatusCode >= 400) {
+				string message = null;
+				try { message = Text(Parse(body), "error", "message"); } catch (Exception) { }
+				throw new ApiException(((int)response.StatusCode).ToString(), ErrorContext.YI(message, response.StatusDescription));
+			}
+			return body;
+		}
+
+		public static System.Xml.Linq.XElement Parse(string json) {
+			using (System.Xml.XmlDictionaryReader reader = System.Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(Encoding.UTF8.GetBytes(json), System.Xml.XmlDictionaryReaderQuotas.Max))
+				return System.Xml.Linq.XElement.Load(reader);
+		}
+
+		public static string Text(System.Xml.Linq.XElement element, params string[] path) {
+			foreach (string name in path) {
+				if (element == null) return null;
+				element = element.Element(name);
+			}
+			return element == null ? null : element.Value;
+		}
+
+		public static System.Collections.Generic.IEnumerable<System.Xml.Linq.XElement> Items(System.Xml.Linq.XElement element, string name) {
+			System.Xml.Linq.XElement list = element == null ? null : element.Element(name);
+			return list == null ? new System.Xml.Linq.XElement[0] : (System.Collections.Generic.IEnumerable<System.Xml.Linq.XElement>)list.Elements();
+		}
+	}
+}
