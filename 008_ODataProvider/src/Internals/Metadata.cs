@@ -84,11 +84,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The key columns of a table (its primary keys and the columns that reference others).</summary>
-	internal sealed class ColumnSetMarker : ObjectListBase<ColumnInfo>
+	internal sealed class ColumnSetMarker : ColumnCollection
 	{
 		public ColumnSetMarker(ColumnInfo[] columns) : base(columns) { }
-
-		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
 	}
 }
 

@@ -1,0 +1,44 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// A list of columns keyed by column name (the metadata tables' column lists and the columns a
+	/// listing gives, such as the data connection's primary keys), filtered in place by name
+	/// patterns.
+	/// </summary>
+	internal class ColumnCollection : ObjectListBase<ColumnInfo>
+	{
+		public ColumnCollection() : base(null) { }
+
+		public ColumnCollection(ColumnInfo[] columns) : base(columns) { }
+
+		/// <summary>The column at the index.</summary>
+		public ColumnInfo e(int index) { return this.h(index); }
+
+		/// <summary>The name of the column at the index.</summary>
+		public string i(int index) { return this.h(index).GetColumnName(); }
+
+		/// <summary>The columns as an array.</summary>
+		public ColumnInfo[] W() { return this.g.ToArray(); }
+
+		/// <summary>Keeps only the columns whose property (SchemaName, TableName, ColumnName...) matches the LIKE pattern.</summary>
+		public void s(int context, string pattern, string propertyName)
+		{
+			ColumnInfo[] kept = this.Filter(context, pattern, propertyName);
+			this.g.Clear();
+			this.g.AddRange(kept);
+		}
+
+		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
+
+		protected internal override string GetFieldValue(ColumnInfo item, string propertyName)
+		{
+			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.sN(propertyName, "TableName") || StringHelper.sN(propertyName, "ProcedureName")) return item.GetTableName();
+			return item.GetColumnName();
+		}
+	}
+}
