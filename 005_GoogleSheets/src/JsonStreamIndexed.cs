@@ -260,7 +260,7 @@ namespace GoogleSheets
                 v =  L && akn.ContainsKey(aa);
                 if (!v)
                 {
-                    base.o.u(aa, base.E);
+                    base.o.u(RowRelative(aa), base.E);
                 }
             }
      

@@ -95,7 +95,7 @@ namespace GoogleSheets {
 					if (ErrorContext.fY(row.Hr("ColumnName"))) continue;
 					RequestParameters extra = new RequestParameters();
 					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.Hr(key));
-					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), row.Hr("ColumnSize"),
+					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), ErrorContext.YI(row.Hr("ColumnSize"), "-1"),
 						ErrorContext.YD(row.Hr("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.Hr("DataTypeName"), "string"), ErrorContext.Ys(row.Hr("IsKey"), false), true, null,
 						row.Hr("Description"), null, null, ErrorContext.Ys(row.Hr("IsReadOnly"), false), extra, false));
 				}
@@ -151,6 +151,7 @@ namespace GoogleSheets {
 			} else {
 				if (ExecutionModes.A(behavior) && query.GetStatementType() == StatementType.SELECT)
 					return new RowResultSet(GetColumns(null, null, table), new List<JsonWriter>());
+				input.YT("TableName", table);
 				rows = RunStatement(query, input);
 			}
 			if (query.GetStatementType() != StatementType.SELECT) {

@@ -54,11 +54,11 @@ namespace GoogleSheets.Tests {
 			string json = "{\"files\": [{\"id\": \"a1\", \"name\": \"Budget\", \"owners\": {\"me\": true}}, {\"id\": \"b2\", \"size\": 10}], \"nextPageToken\": \"t\"}";
 			JsonWriter[] rows = Run(json, 1000, "/json/files/").GetRows();
 			Assert.Equal(2, rows.Length);
-			Assert.Equal("a1", rows[0].Hr("/json/files/id"));
-			Assert.Equal("Budget", rows[0].Hr("/json/files/name"));
-			Assert.Equal("true", rows[0].Hr("/json/files/owners/me"));
-			Assert.Equal("10", rows[1].Hr("/json/files/size"));
-			Assert.Null(rows[1].Hr("/json/files/name"));
+			Assert.Equal("a1", rows[0].Hr("id"));
+			Assert.Equal("Budget", rows[0].Hr("name"));
+			Assert.Equal("true", rows[0].Hr("owners.me"));
+			Assert.Equal("10", rows[1].Hr("size"));
+			Assert.Null(rows[1].Hr("name"));
 		}
 
 		[Fact]

@@ -35,9 +35,13 @@ namespace GoogleSheets {
 
 		public void Execute(IRequestContext context) {
 			Request = context;
+			// An operation that hands its request settings to the run (OpSettings: the paged and
+			// iterated reads) has them written into the request item this step reads.
+			RequestSettings shared = context.Hb("OpSettings") as RequestSettings;
+			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.lG(), shared);
 			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
 			OutputWriter writer = CreateWriter();
-			writer.Initialize(context);
+			if (writer.Request == null) writer.Initialize(context);
 			writer.Attach(this);
 			writer.PostInitialize();
 			writer.CreateReader();
@@ -59,6 +63,10 @@ namespace GoogleSheets {
 				throw error ?? new ApiException(status.ToString(), "[" + status + "] " + response.StatusDescription);
 			}
 			writer.Finish();
+			// A step that kept the rows back (a footer: the column definitions of the scanned rows)
+			// writes its own rows once the body has been read.
+			for (int i = 0; i < steps.GetCount(); i++)
+				if (steps.ItemAt(i).HasFooter()) steps.ItemAt(i).OnStart(context);
 		}
 
 		/// <summary>A row the reader made in the context's output row: the steps shape it, then it is pushed.</summary>

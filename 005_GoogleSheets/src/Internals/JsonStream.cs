@@ -74,11 +74,14 @@ namespace GoogleSheets {
 			return map;
 		}
 
-		/// <summary>Loads element paths (path to column name) into the map.</summary>
+		/// <summary>
+		/// Loads element paths (path to column name) into the map; the values of a row that it
+		/// does not name are still kept under their own names, as the operations that map only the
+		/// document's fields read the row's (ListTablesOperation: sheetId, title).
+		/// </summary>
 		public virtual void Initialize(JsonObjectMap e) {
 			foreach (DictionaryEntry entry in e) akn.p(O.y((string)entry.Key), entry.Value);
 			L = akn.A() > 0;
-			ako = !L;
 		}
 
 		/// <summary>Loads a map of element paths.</summary>
@@ -176,7 +179,18 @@ namespace GoogleSheets {
 		protected internal virtual void Emit(string e) {
 			string path = O.y(V);
 			UH(e, true);
-			if (ako && !akn.ContainsKey(path)) o.u(path, E);
+			if (ako && !akn.ContainsKey(path)) o.u(RowRelative(path), E);
+		}
+
+		/// <summary>
+		/// The name of an unmapped value of a row: its path below the row's path, the steps joined
+		/// by '.' (gridProperties.rowCount), as the operations read them; a value at the row's own
+		/// path keeps its path.
+		/// </summary>
+		protected internal string RowRelative(string path) {
+			string row = o.d();
+			if (row.Length == 0 || !path.StartsWith(row + "/")) return path;
+			return path.Substring(row.Length + 1).Replace('/', '.');
 		}
 
 		/// <summary>
@@ -411,6 +425,7 @@ namespace GoogleSheets {
 
 		public string y(string e) {
 			if (e == null) return "";
+			if (e.Length > 0 && e[0] != '/') e = "/" + e;
 			return e.Length > 1 && e.EndsWith("/") ? e.Substring(0, e.Length - 1) : e;
 		}
 	}
@@ -442,7 +457,11 @@ namespace GoogleSheets {
 			values = new ArrayList();
 			names = new JsonObjectMap();
 			open = true;
+			foreach (KeyValuePair<string, string> outer in outerValues) Set(outer.Key, outer.Value);
 		}
+
+		/// <summary>Mapped values read outside any row (the document's own fields), given to every row that follows.</summary>
+		private readonly List<KeyValuePair<string, string>> outerValues = new List<KeyValuePair<string, string>>();
 
 		public void End() {
 			if (!open) return;
@@ -452,6 +471,7 @@ namespace GoogleSheets {
 
 		public void q(string e, string column, string value) {
 			if (keepPaths) paths.R(e, column);
+			if (!open && column != null) outerValues.Add(new KeyValuePair<string, string>(column, value));
 			Set(column, value);
 		}
 

@@ -59,7 +59,6 @@ namespace GoogleSheets {
 		/// <summary>Sends the request of the settings through the step; each row it gives becomes the output row the listener takes.</summary>
 		protected internal void t(IApiMethod step, JsonWriter request, object listener, RequestSettings settings) {
 			WriteSettings(request, settings);
-			P.ae("OpSettings", settings);
 			IRowSource sink = listener as IRowSource;
 			P.xV(step, request, sink == null ? null : new RowForwarder(P, sink));
 		}
@@ -67,7 +66,6 @@ namespace GoogleSheets {
 		/// <summary>Sends the request of the settings through the step; its rows are pushed as the operation's.</summary>
 		protected internal void F(IApiMethod step, JsonWriter request, RequestSettings settings) {
 			WriteSettings(request, settings);
-			P.ae("OpSettings", settings);
 			foreach (JsonWriter row in P.ao(step, request)) {
 				ConnectionHelpers.CopyParameters(row, P.lM());
 				P.le();
@@ -111,7 +109,7 @@ namespace GoogleSheets {
 
 	/// <summary>
 	/// The filter builder of the operations: B builds the statement's filters once (the Id filter
-	/// among them), j gives them by lower-case column name.
+	/// among them), j gives them by lower-case column name; the Id filter becomes the range read.
 	/// </summary>
 	internal class IdColumnFilter : SheetsQueryBuilder {
 		public void B() {
@@ -119,6 +117,9 @@ namespace GoogleSheets {
 		}
 
 		public KeyIndexMap<string, FilterEntry> j() { return GetConditions(); }
+
+		/// <summary>The Sheets requests take no query text: the filters narrow the range instead.</summary>
+		public override string GetQueryText() { return ""; }
 	}
 }
 

@@ -21,7 +21,8 @@ namespace GoogleSheets {
 
 		protected OutputWriter() { }
 
-		protected OutputWriter(IRequestContext request) { Request = request; }
+		/// <summary>A writer made for a request is initialized with it at once (its reader parts exist before the handler registers on them).</summary>
+		protected OutputWriter(IRequestContext request) { Request = request; Initialize(request); }
 
 		public abstract void ProcessHeader(string header);
 		public abstract void Initialize(IRequestContext request);
