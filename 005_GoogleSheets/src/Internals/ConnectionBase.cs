@@ -216,7 +216,8 @@ namespace GoogleSheets {
 			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.Tables) || ErrorContext.EqualsIC(collection, SchemaCollections.Views)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("TABLE_TYPE"); table.Columns.Add("DESCRIPTION");
 				TableInfo[] tables = ErrorContext.EqualsIC(collection, SchemaCollections.Tables) ? connection.GetTables(r0, r1, r2) : connection.GetViews(r0, r1, r2);
-				foreach (TableInfo t in tables ?? new TableInfo[0]) table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), t.GetTableType(), t.GetDescription());
+				// A table is listed as a BASE TABLE, as the schema collections name it (the add-in lists those).
+				foreach (TableInfo t in tables ?? new TableInfo[0]) table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), ErrorContext.EqualsIC(t.GetTableType(), "TABLE") ? "BASE TABLE" : t.GetTableType(), t.GetDescription());
 			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.Columns)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("COLUMN_NAME");
 				table.Columns.Add("DATA_TYPE"); table.Columns.Add("ORDINAL_POSITION", typeof(int)); table.Columns.Add("IS_NULLABLE", typeof(bool)); table.Columns.Add("IS_KEY", typeof(bool)); table.Columns.Add("DESCRIPTION");
