@@ -77,43 +77,43 @@ namespace ODataProvider {
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string schemaName, string tableName, string tableType) 
 		{
 			ColumnCollection tableColumnList;
-			if (StringUtil.sN("sys_catalogs", tableType)) {
+			if (StringHelper.sN("sys_catalogs", tableType)) {
 				tableColumnList = GetCatalogColumns();
-			} else if (StringUtil.sN("sys_schemas", tableType)) {
+			} else if (StringHelper.sN("sys_schemas", tableType)) {
 				tableColumnList = GetSchemaColumns();
-			} else if (StringUtil.sN("sys_tables", tableType)) {
+			} else if (StringHelper.sN("sys_tables", tableType)) {
 				tableColumnList = GetTableColumns();
-			} else if (StringUtil.sN("sys_views", tableType)) {
+			} else if (StringHelper.sN("sys_views", tableType)) {
 				tableColumnList = GetViewColumns();
-			} else if (StringUtil.sN("sys_tablesviews", tableType)) {
+			} else if (StringHelper.sN("sys_tablesviews", tableType)) {
 				tableColumnList = GetTablesViewsColumns();
-			} else if (StringUtil.sN("sys_tablecolumns", tableType)) {
+			} else if (StringHelper.sN("sys_tablecolumns", tableType)) {
 				tableColumnList = this.GetTableColumnColumns();
-			} else if (StringUtil.sN("sys_viewcolumns", tableType)) {
+			} else if (StringHelper.sN("sys_viewcolumns", tableType)) {
 				tableColumnList = GetViewColumnColumns();
-			} else if (StringUtil.sN("sys_procedures", tableType)) {
+			} else if (StringHelper.sN("sys_procedures", tableType)) {
 				tableColumnList = GetProcedureColumns();
-			} else if (StringUtil.sN("sys_procedureparameters", tableType)) {
+			} else if (StringHelper.sN("sys_procedureparameters", tableType)) {
 				tableColumnList = GetProcedureParameterColumns();
-			} else if (StringUtil.sN("sys_keycolumns", tableType)) {
+			} else if (StringHelper.sN("sys_keycolumns", tableType)) {
 				tableColumnList = GetKeyColumnColumns();
-			} else if (StringUtil.sN("sys_foreignkeys", tableType)) {
+			} else if (StringHelper.sN("sys_foreignkeys", tableType)) {
 				tableColumnList = GetForeignKeyColumns();
-			} else if (StringUtil.sN("sys_connection_props", tableType) || StringUtil.sN("sys_connection_properties", tableType)) {
+			} else if (StringHelper.sN("sys_connection_props", tableType) || StringHelper.sN("sys_connection_properties", tableType)) {
 				tableColumnList = GetConnectionPropColumns();
-			} else if (StringUtil.sN("sys_sqlinfo", tableType)) {
+			} else if (StringHelper.sN("sys_sqlinfo", tableType)) {
 				tableColumnList = GetSqlInfoColumns();
-			} else if (StringUtil.sN("sys_querystats", tableType)) {
+			} else if (StringHelper.sN("sys_querystats", tableType)) {
 				tableColumnList = GetQueryStatsColumns();
-			} else if (StringUtil.sN("sys_syncstatus", tableType)) {
+			} else if (StringHelper.sN("sys_syncstatus", tableType)) {
 				tableColumnList = GetSyncStatusColumns();
-			} else if (StringUtil.sN("sys_identity", tableType)) {
+			} else if (StringHelper.sN("sys_identity", tableType)) {
 				tableColumnList = GetIdentityColumns();
-			} else if (StringUtil.sN("sys_indexes", tableType)) {
+			} else if (StringHelper.sN("sys_indexes", tableType)) {
 				tableColumnList = GetIndexColumns();
-			} else if (StringUtil.sN("sys_options", tableType)) {
+			} else if (StringHelper.sN("sys_options", tableType)) {
 				tableColumnList = GetOptionColumns();
-			} else if (StringUtil.sN("sys_information", tableType)) {
+			} else if (StringHelper.sN("sys_information", tableType)) {
 				tableColumnList = GetInformationColumns();
 			} else {
 				// Any table type not listed here is reported as a missing table. Names are
@@ -139,13 +139,13 @@ namespace ODataProvider {
 			// The visitor runs only when the FROM table has a name. The column map is keyed by the
 			// lower-cased table name so that lookups made while visiting do not depend on the case
 			// the query used.
-			if (fromTable != null && !StringUtil.GD(fromTable.GetName()))
+			if (fromTable != null && !StringHelper.GD(fromTable.GetName()))
 			{
 				// The catalog and schema of the FROM table are passed as the first two arguments
 				// and its name as the third, which GetColumns reads as the table type that selects
 				// the system table.
 				EvdeFen.Sql.ColumnInfo[] columns = GetColumns(fromTable.GetCatalog(), fromTable.GetSchema(), fromTable.GetName());
-				if (!StringUtil.GD(select.GetTableName()))
+				if (!StringHelper.GD(select.GetTableName()))
 				{
 					hashtable.O(select.GetTableName().ToLower(), new ColumnCollection(columns));
 				}
@@ -164,7 +164,7 @@ namespace ODataProvider {
 			string tableName = null;
 			string schemaName = null;
 			bool pseudoColumns = false;
-			pseudoColumns = StringUtil.sh(this.GetCriteriaValue(select, "IsPseudoColumn", queryParams), false);
+			pseudoColumns = StringHelper.sh(this.GetCriteriaValue(select, "IsPseudoColumn", queryParams), false);
 			string catalogName = this.GetCriteriaValue(select, "CatalogName", queryParams);
 			// The raw SchemaName, TableName and ColumnName filters are read with ignoreOperator
 			// set to true and kept in fields, because the Get*Rows methods test them again after
@@ -185,7 +185,7 @@ namespace ODataProvider {
 				// The same TextBuilder is passed to eU for the schema, table, column and procedure
 				// names. This relies on each call leaving only its own result in the builder
 				// before ToString is read.
-				schemaName = (StringUtil.eU(schemaNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				schemaName = (StringHelper.eU(schemaNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 
 			if (tableNameFilter == null)
@@ -194,7 +194,7 @@ namespace ODataProvider {
 			}
 			else
 			{
-				tableName = (StringUtil.eU(tableNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				tableName = (StringHelper.eU(tableNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 
 			if (columnNameFilter == null)
@@ -202,7 +202,7 @@ namespace ODataProvider {
 				columnName = this.GetCriteriaValue(select, "ColumnName", queryParams);
 			}
 			else {
-				columnName = (StringUtil.eU(columnNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				columnName = (StringHelper.eU(columnNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 			object obj = (select.GetCriteria() == null) ? null : select.GetCriteria().Evaluate();
 			ValueList<BuilderState> rows = null;
@@ -213,49 +213,49 @@ namespace ODataProvider {
 			{
 				rows = null;
 			}
-			else if (StringUtil.sN("sys_catalogs", select.GetTableName()))
+			else if (StringHelper.sN("sys_catalogs", select.GetTableName()))
 			{
 				rows = GetCatalogRows(customCatalogs);
 			}
-			else if (StringUtil.sN("sys_schemas", select.GetTableName()))
+			else if (StringHelper.sN("sys_schemas", select.GetTableName()))
 			{
 				rows = GetSchemaRows(catalogName);
 			}
-			else if (StringUtil.sN("sys_tables", select.GetTableName()))
+			else if (StringHelper.sN("sys_tables", select.GetTableName()))
 			{
 				string[] tableTypes = this.GetCriteriaValues(select, "TableType", queryParams);
 				rows = GetTableRows(catalogName, schemaName, tableName, tableTypes, customTables);
 			}
-			else if (StringUtil.sN("sys_views", select.GetTableName()))
+			else if (StringHelper.sN("sys_views", select.GetTableName()))
 			{
 				rows = GetViewRows(catalogName, schemaName, tableName, customViews);
 			}
-			else if (StringUtil.sN("sys_tablesviews", select.GetTableName()))
+			else if (StringHelper.sN("sys_tablesviews", select.GetTableName()))
 			{
 				rows = GetTablesViewsRows(catalogName, schemaName, tableName);
 			}
-			else if (StringUtil.sN("sys_tablecolumns", select.GetTableName()))
+			else if (StringHelper.sN("sys_tablecolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-				bool isKey = StringUtil.sh(isKeyText, false);
+				bool isKey = StringHelper.sh(isKeyText, false);
 				// Type 1 asks GetColumnRows for the full column listing and type 3 for primary-key
 				// columns only, so WHERE IsKey = true narrows the result to keys.
 				int type = isKey ? 3 : 1;
 				rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, customTableColumns);
 			}
-			else if (StringUtil.sN("sys_viewcolumns", select.GetTableName()))
+			else if (StringHelper.sN("sys_viewcolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-				bool isKey = StringUtil.sh(isKeyText, false);
+				bool isKey = StringHelper.sh(isKeyText, false);
 				int type = isKey ? 3 : 1;
 				rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, customViewColumns);
 			}
 
-			else if (StringUtil.sN("sys_indexes", select.GetTableName()))
+			else if (StringHelper.sN("sys_indexes", select.GetTableName()))
 			{
 				rows = GetIndexRows(catalogName, schemaName, tableName);
 			}
-			else if (StringUtil.sN("sys_procedures", select.GetTableName()))
+			else if (StringHelper.sN("sys_procedures", select.GetTableName()))
 			{
 				// Procedure lookups read CatalogName and SchemaName again here, and these values
 				// replace the ones read for the other tables.
@@ -266,24 +266,24 @@ namespace ODataProvider {
 				// The raw procedure name is kept in a field so that GetProcedureRows and
 				// GetProcedureParameterRows can apply it to their listings afterwards.
 				procedureNameFilter = procedureName;
-				procedureName = StringUtil.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
+				procedureName = StringHelper.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
 				rows = GetProcedureRows(catalogName, schemaName, procedureName, pType);
 			}
 			
-			else if (StringUtil.sN("sys_procedureparameters", select.GetTableName()))
+			else if (StringHelper.sN("sys_procedureparameters", select.GetTableName()))
 			{
 				catalogName = this.GetCriteriaValue(select, "CatalogName", queryParams);
 				schemaName = this.GetCriteriaValue(select, "SchemaName", queryParams);
 				string procedureName = this.GetCriteriaValue(select, "ProcedureName", queryParams);
 				string parameterName = this.GetCriteriaValue(select, "ColumnName", queryParams);
 				procedureNameFilter = procedureName;
-				procedureName = StringUtil.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
+				procedureName = StringHelper.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
 				rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
 			}
-			else if (StringUtil.sN("sys_keycolumns", select.GetTableName()))
+			else if (StringHelper.sN("sys_keycolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsForeignKey", queryParams);
-				bool isForeignKey = StringUtil.sh(isKeyText, false);
+				bool isForeignKey = StringHelper.sh(isKeyText, false);
 				// Type 2 returns primary-key rows followed by imported foreign-key rows, 3 returns
 				// primary keys only, and 4 returns imported foreign keys only. IsForeignKey is
 				// checked first, so when both flags are true the result is foreign keys.
@@ -295,7 +295,7 @@ namespace ODataProvider {
 				else
 				{
 					isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-					bool isKey = StringUtil.sh(isKeyText, false);
+					bool isKey = StringHelper.sh(isKeyText, false);
 					if (isKey)
 					{
 						type = 3;
@@ -303,27 +303,27 @@ namespace ODataProvider {
 				}
 				rows = this.GetKeyColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, null);
 			}
-			else if (StringUtil.sN("sys_foreignkeys", select.GetTableName()))
+			else if (StringHelper.sN("sys_foreignkeys", select.GetTableName()))
 			{
 				// Type 5 lists imported foreign keys. Only a ForeignKeyType equal to
 				// FOREIGNKEY_TYPE_EXPORT switches to type 6, and every other value, including
 				// none, keeps imports.
 				int type = 5;
 				string foreignKeyType = this.GetCriteriaValue(select, "ForeignKeyType", queryParams);
-				if (StringUtil.sN("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
+				if (StringHelper.sN("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
 				{
 					type = 6;
 				}
 				rows = this.GetForeignKeyRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, null);
 			}
-			else if (StringUtil.sN("sys_connection_props", select.GetTableName()) || StringUtil.sN("sys_connection_properties", select.GetTableName()))
+			else if (StringHelper.sN("sys_connection_props", select.GetTableName()) || StringHelper.sN("sys_connection_properties", select.GetTableName()))
 			{
 				ConnectionPropertyTable propertyTable = ConnectionProperties.GetPropertyMetadata();
 				ValueList<string> propertyNames = connection.ListConnectionPropertyNames();
 				for (int i = 0; i < propertyTable.e(); i++)
 				{
 					BuilderState propertyRow = propertyTable.h(i);
-					string propertyName = StringUtil.Gs(propertyRow.Dk("PropertyName"));
+					string propertyName = StringHelper.Gs(propertyRow.Dk("PropertyName"));
 					// RTK, OAuthClientId and OAuthClientSecret are skipped, so their Value column
 					// is never filled from the live connection.
 					if (global::StringHelper.e(propertyName, "RTK") || global::StringHelper.e(propertyName, "OAuthClientId") || global::StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
@@ -364,30 +364,30 @@ namespace ODataProvider {
 				propertyTable.G();
 				rows = propertyTable.h();
 			}
-			else if (StringUtil.sN("sys_sqlinfo", select.GetTableName()))
+			else if (StringHelper.sN("sys_sqlinfo", select.GetTableName()))
 			{
 				rows = this.GetSqlInfoRows(select.GetCriteria(), connection);
 			}
-			else if (StringUtil.sN("sys_querystats", select.GetTableName()))
+			else if (StringHelper.sN("sys_querystats", select.GetTableName()))
 			{
 				string idStr = this.GetCriteriaValue(select, "Id", queryParams);
 				string conIDStr = this.GetCriteriaValue(select, "ConnectionId", queryParams);
 				rows = this.GetQueryStatsRows(conIDStr, idStr);
 			}
-			else if (StringUtil.sN("sys_syncstatus", select.GetTableName()))
+			else if (StringHelper.sN("sys_syncstatus", select.GetTableName()))
 			{
 				string queryText = this.GetCriteriaValue(select, "Query", queryParams);
 				rows = GetSyncStatusRows(queryText);
 			}
-			else if (StringUtil.sN("sys_identity", select.GetTableName()))
+			else if (StringHelper.sN("sys_identity", select.GetTableName()))
 			{
 				rows = GetIdentityRows();
 			}
-			else if (StringUtil.sN("sys_options", select.GetTableName()))
+			else if (StringHelper.sN("sys_options", select.GetTableName()))
 			{
 				rows = GetOptionRows(select.GetCriteria());
 			}
-			else if (StringUtil.sN("sys_information", select.GetTableName()))
+			else if (StringHelper.sN("sys_information", select.GetTableName()))
 			{
 				rows = GetInformationRows();
 			}
@@ -405,7 +405,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("GetSchemas", StringUtil.WL(exception), exception);
+				throw new ConnectorException("GetSchemas", StringHelper.WL(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (catalogs != null)
@@ -449,7 +449,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("GetCatalogs", StringUtil.WL(exception), exception);
+				throw new ConnectorException("GetCatalogs", StringHelper.WL(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (schemas != null)
@@ -491,15 +491,15 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("", StringUtil.WL(exception), exception);
+				throw new ConnectorException("", StringHelper.WL(exception), exception);
 			}
 			// The raw filter is applied again only when eU returns true for it with no builder,
 			// that is, in the cases where a null name was passed to the listing call.
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				tables.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
 			{
 				tables.s(5, tableNameFilter, "TableName");
 			}
@@ -581,20 +581,20 @@ namespace ODataProvider {
 						{
 							BuilderState result = enumerator.Current;
 							BuilderState row = SessionFactory.CreateSession();
-							row.AI("Id", result.Dk((StringUtil.GD(lastRowID)) ? "Id" : lastRowID));
+							row.AI("Id", result.Dk((StringHelper.GD(lastRowID)) ? "Id" : lastRowID));
 							row.AI("Batch", batch);
 							row.AI("Operation", operation);
 							// A row that is not marked successful gets a message only when it has
 							// error text. The text is prefixed with the status code and a colon
 							// when a code exists, for example "404:Not found". The literal FAILED
 							// is used only when a message exists but the code is empty.
-							if (!StringUtil.sh(result.Dk("Success"), false))
+							if (!StringHelper.sh(result.Dk("Success"), false))
 							{
 								string errorMessage = result.Dk("ErrorMessage");
 								string errorStatusCode = result.Dk("ErrorStatusCode");
-								if (!StringUtil.GD(errorMessage))
+								if (!StringHelper.GD(errorMessage))
 								{
-									string message = (!StringUtil.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
+									string message = (!StringHelper.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
 									row.AI("Message", message);
 								}
 							}
@@ -633,7 +633,7 @@ namespace ODataProvider {
 						int index3 = resultInfo.W("ErrorMessage", (string)null);
 						// The value -1 means no key column, so the Id cell is left unset for every
 						// row.
-						int num = (StringUtil.GD(lastRowID)) ? -1 : resultInfo.W(lastRowID, (string)null);
+						int num = (StringHelper.GD(lastRowID)) ? -1 : resultInfo.W(lastRowID, (string)null);
 						while (iResultSet.Next())
 						{
 							BuilderState row = SessionFactory.CreateSession();
@@ -647,9 +647,9 @@ namespace ODataProvider {
 							{
 								string errorMessage = (string)iResultSet.GetValue(index3, 16);
 								string errorStatusCode = (string)iResultSet.GetValue(index2, 16);
-								if (!StringUtil.GD(errorMessage))
+								if (!StringHelper.GD(errorMessage))
 								{
-									string message = (!StringUtil.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
+									string message = (!StringHelper.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
 									row.AI("Message", message);
 								}
 							}
@@ -677,11 +677,11 @@ namespace ODataProvider {
 		{
 			IndexCollection indexes = null;
 			indexes = connection.ListIndexes(catalogPattern, schemaPattern, tablePattern);
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				indexes.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
 			{
 				indexes.s(5, tableNameFilter, "TableName");
 			}
@@ -708,11 +708,11 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetViewRows(string catalogPattern, string schemaPattern, string tablePattern, ValueList<ColumnOverride> customizedViewColumns)
 		{
 			TableInfoList views = connection.ListViews(catalogPattern, schemaPattern, tablePattern);
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				views.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
 			{
 				views.s(5, tableNameFilter, "TableName");
 			}
@@ -754,11 +754,11 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetTablesViewsRows(string catalogPattern, string schemaPattern, string tablePattern)
 		{
 			TableInfoList tablesAndViews = connection.ListTablesAndViews(catalogPattern, schemaPattern, tablePattern, false);
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				tablesAndViews.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
 			{
 				tablesAndViews.s(5, tableNameFilter, "TableName");
 			}
@@ -783,7 +783,7 @@ namespace ODataProvider {
 				// Each row has a slot for every custom table column and every custom view column.
 				// A table fills only its table slots and leaves the view slots null, and a view
 				// does the reverse, so every row has the same width.
-				bool isTable = StringUtil.sN("TABLE", tableInfo.GetTableType());
+				bool isTable = StringHelper.sN("TABLE", tableInfo.GetTableType());
 				// customTables and customViews are set by GetTablesViewsColumns through
 				// MergeCustomTablesViews. If those columns have not been built yet, both lists are
 				// null and rows have only the six fixed values.
@@ -887,15 +887,15 @@ namespace ODataProvider {
 					connection.WriteLog(ExceptionMessages.X(ex2), 1);
 				}
 			}
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				columns.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
 			{
 				columns.s(5, tableNameFilter, "TableName");
 			}
-			if (StringUtil.eU(columnNameFilter, null) && columnNameFilter != null)
+			if (StringHelper.eU(columnNameFilter, null) && columnNameFilter != null)
 			{
 				columns.s(5, columnNameFilter, "ColumnName");
 			}
@@ -906,7 +906,7 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.ColumnInfo columnInfo = columns.e(i);
-				bool isPseudoColumn = StringUtil.sh(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+				bool isPseudoColumn = StringHelper.sh(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				// When IsPseudoColumn = true is requested, only pseudo columns are kept. Otherwise
 				// a pseudo column is kept only if it appears in the PseudoColumns connection
 				// property for this table pattern.
@@ -929,7 +929,7 @@ namespace ODataProvider {
 				}
 				// A column name pattern compares with sN against the name stored in the collection
 				// at position i.
-				if (columnPattern != null && !StringUtil.sN(columnPattern, columns.i(i)))
+				if (columnPattern != null && !StringHelper.sN(columnPattern, columns.i(i)))
 				{ 
 					continue;
 				}
@@ -946,7 +946,7 @@ namespace ODataProvider {
 				}
 				// A type name from the data type extension takes precedence. The numeric type is
 				// mapped only when the extension is absent or returns an empty name.
-				if (StringUtil.GD(dataTypeName))
+				if (StringHelper.GD(dataTypeName))
 				{
 					dataTypeName = TypeNameMapper.P(dataType);
 				}
@@ -973,7 +973,7 @@ namespace ODataProvider {
 				{
 					row.AI("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
 				}
-				bool isArray = StringUtil.sh(columnInfo.GetExtraInfo("IsArray"), false);
+				bool isArray = StringHelper.sh(columnInfo.GetExtraInfo("IsArray"), false);
 				row.AI("IsArray", isArray ? "true" : "false");
 				row.AI("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				if (columnInfo.GetPrecision() > -1)
@@ -1077,15 +1077,15 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetProcedureRows(string catalogPattern, string schemaPattern, string procedurePattern, string pType)
 		{
 			StoredProcedureList procedures = connection.ListProceduresSorted(catalogPattern, schemaPattern, procedurePattern, false);
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				procedures.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(procedureNameFilter, null) && procedureNameFilter != null)
+			if (StringHelper.eU(procedureNameFilter, null) && procedureNameFilter != null)
 			{
 				procedures.s(5, procedureNameFilter, "ProcedureName");
 			}
-			if (!StringUtil.GD(pType))
+			if (!StringHelper.GD(pType))
 			{
 				procedures.s(5, pType, "ProcedureType");
 			}
@@ -1107,21 +1107,21 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetProcedureParameterRows(string catalogPattern, string schemaPattern, string procedurePattern, string columnPattern)
 		{
 			StoredProcedureParameterList spColumns = connection.ListProcedureParametersRaw(catalogPattern, schemaPattern, procedurePattern);
-			if (StringUtil.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				spColumns.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringUtil.eU(procedureNameFilter, null) && procedureNameFilter != null)
+			if (StringHelper.eU(procedureNameFilter, null) && procedureNameFilter != null)
 			{
 				spColumns.s(5, procedureNameFilter, "ProcedureName");
 			}
-			if (StringUtil.eU(columnNameFilter, null) && columnNameFilter != null)
+			if (StringHelper.eU(columnNameFilter, null) && columnNameFilter != null)
 			{
 				spColumns.s(5, columnNameFilter, "ColumnName");
 			}
 			// A ColumnName criterion is applied here a second time, alongside the raw column
 			// filter above.
-			if (!StringUtil.GD(columnPattern))
+			if (!StringHelper.GD(columnPattern))
 			{
 				spColumns.s(5, columnPattern, "ColumnName");
 			}
@@ -1142,7 +1142,7 @@ namespace ODataProvider {
 				row.AI("NumbericScale", spParameterInfo.GetScale() + "");
 				row.AI("IsNullable", spParameterInfo.GetIsNullable() + "");
 				row.AI("IsRequired", spParameterInfo.GetIsRequired() + "");
-				bool isArray = StringUtil.sh(spParameterInfo.GetExtraInfo("IsArray"), false);
+				bool isArray = StringHelper.sh(spParameterInfo.GetExtraInfo("IsArray"), false);
 				row.AI("IsArray", isArray ? "true" : "false");
 				row.AI("Description", spParameterInfo.GetDescription());
 				row.AI("Ordinal", spParameterInfo.GetOrdinal() + "");
@@ -1171,7 +1171,7 @@ namespace ODataProvider {
 			// An empty query text passes a null statement, and the rows then come from status with
 			// no replication statement given. A non-empty text must parse as a REPLICATE
 			// statement.
-			if (!StringUtil.GD(queryText))
+			if (!StringHelper.GD(queryText))
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(queryText).GetReplicate();
 			}
@@ -1807,7 +1807,7 @@ namespace ODataProvider {
 					{
 						throw new ConnectorException("ParseReference", MessageFormatter3.c("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
-					if (!StringUtil.GD(outputName) && !StringUtil.GD(sourceName))
+					if (!StringHelper.GD(outputName) && !StringHelper.GD(sourceName))
 					{
 						overrides.Add(new ColumnOverride(outputName, sourceName));
 					}
@@ -1816,7 +1816,7 @@ namespace ODataProvider {
 				{
 					// Every parse failure, including the invalid-value error thrown above, is
 					// wrapped again in a ConnectorException.
-					throw new ConnectorException("", StringUtil.WL(exception), exception);
+					throw new ConnectorException("", StringHelper.WL(exception), exception);
 				}
 			}
 			return overrides;
@@ -1865,7 +1865,7 @@ namespace ODataProvider {
 				row.AI("IsKey", "true");
 				row.AI("IsForeignKey", "false");
 				string extraInfo = columnInfo.GetExtraInfo("PrimaryKeyName");
-				if (!StringUtil.GD(extraInfo))
+				if (!StringHelper.GD(extraInfo))
 				{
 					row.AI("PrimaryKeyName", extraInfo);
 				}
@@ -1893,7 +1893,7 @@ namespace ODataProvider {
 						bool matches = false;
 						if (global::StringHelper.e(opStr, "LIKE"))
 						{
-							matches = PatternMatcher.G(text, StringUtil.GA(value));
+							matches = PatternMatcher.G(text, StringHelper.GA(value));
 						}
 						else if (opStr.Equals("="))
 						{
@@ -2162,12 +2162,12 @@ namespace ODataProvider {
 		/// </summary>
 		private static string FormatFunctionList(string functions, string defaultFunctions)
 		{
-			if (StringUtil.GD(functions))
+			if (StringHelper.GD(functions))
 			{
 				return defaultFunctions;
 			}
 			TextBuilder builder = new TextBuilder();
-			string[] names = StringUtil.Uw(functions, ',');
+			string[] names = StringHelper.Uw(functions, ',');
 			foreach (string name in names)
 			{
 				string trimmed = name.Trim();
@@ -2214,12 +2214,12 @@ namespace ODataProvider {
 			// With no type passed in, the table's own type decides the default. Views default to
 			// not updateable and everything else to updateable, unless the IsUpdateable extra info
 			// says otherwise.
-			if (StringUtil.GD(tableType))
+			if (StringHelper.GD(tableType))
 			{
 				tableType = table.GetTableType();
 			}
-			if (StringUtil.sN("VIEW", tableType)){defaultValue = false; } else { defaultValue = true; }
-			string result = (StringUtil.sh(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false");
+			if (StringHelper.sN("VIEW", tableType)){defaultValue = false; } else { defaultValue = true; }
+			string result = (StringHelper.sh(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false");
 			return result;
 		}
 		

@@ -22,7 +22,7 @@ namespace ODataProvider
 			  base.Initialize(context);
 			EvdeFen.Sql.SqlTable table = Query.GetStatement().GetTable();
 			///Check edition.
-			string edition = StringUtil.sB(RequestData.Dk("edition"), ""); 
+			string edition = StringHelper.sB(RequestData.Dk("edition"), ""); 
 			///Get existing state object.
 			int rowsPushed = 0;
 			BatchManager stateStore = (BatchManager)context.GetContextProperty("statestore");
@@ -67,7 +67,7 @@ namespace ODataProvider
 					///
 					///Online lists with many items are flagged for the query builder.
 					///
-					if (((edition.Equals("sharepointonline")) || (edition.Equals("online"))) && (StringUtil.ss(tables.GetExtraInfo6(context.GetVariable("table"), "itemcount"), 0) >= 4950))
+					if (((edition.Equals("sharepointonline")) || (edition.Equals("online"))) && (StringHelper.ss(tables.GetExtraInfo6(context.GetVariable("table"), "itemcount"), 0) >= 4950))
 					{
 						this.IsSmallList = true;
 					}
@@ -78,12 +78,12 @@ namespace ODataProvider
 				throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
 			}
 			
-			if ((StringUtil.GD(RequestData.Dk("list"))))
+			if ((StringHelper.GD(RequestData.Dk("list"))))
 			{
 				RequestData.AI("list", context.GetVariable("Table"));
 				RequestData.AI("query:table", context.GetVariable("Table"));
 			}
-			if ((!StringUtil.GD(context.GetVariable("id"))))
+			if ((!StringHelper.GD(context.GetVariable("id"))))
 			{
 				RequestData.AI("rec:id", context.GetVariable("id"));
 			}
@@ -92,7 +92,7 @@ namespace ODataProvider
 			{
 				maxRows = this.Query.GetSelect().GetLimit();
 			}
-			if ((!StringUtil.GD(RequestData.Dk("rows@next"))))
+			if ((!StringHelper.GD(RequestData.Dk("rows@next"))))
 			{
 				/// Nextpage token
 				RequestData.AI("itemmarker", RequestData.Dk("rows@next"));
@@ -115,7 +115,7 @@ namespace ODataProvider
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
 					foreach (EvdeFen.Sql.ColumnInfo column in columns)
 					{
-						string internalName = StringUtil.sB(column.GetExtraInfo("internalcolumnname"), column.GetColumnName());
+						string internalName = StringHelper.sB(column.GetExtraInfo("internalcolumnname"), column.GetColumnName());
 						if ((columnNamesByKey.ContainsKey(((string)internalName.ToLower()))))
 						{
 							names = ((ObjectList2)(columnNamesByKey.r(((string)internalName.ToLower()))));
@@ -143,13 +143,13 @@ namespace ODataProvider
 				try
 				{
 					ColumnCollection resolvedColumns = new ColumnCollection(ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), Query.GetStatement().GetResolvedTableName(table.GetName())));
-					bool ignoreViewFilter = StringUtil.sh(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
+					bool ignoreViewFilter = StringHelper.sh(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
 					String viewId = RequestData.Dk("viewid");
-					if ((!StringUtil.GD(viewId)))
+					if ((!StringHelper.GD(viewId)))
 					{
 						ignoreViewFilter = false;
 					}
-					if ((!StringUtil.GD(context.GetVariable("CAMLQuery"))))
+					if ((!StringHelper.GD(context.GetVariable("CAMLQuery"))))
 					{
 						RequestData.AI("filter", context.GetVariable("CAMLQuery"));
 					}
@@ -157,7 +157,7 @@ namespace ODataProvider
 					{
 						RequestData.AI("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.Dk("edition"), ignoreViewFilter, IsSmallList));
 					}
-					if ((!StringUtil.GD(context.GetVariable("SPSelectColumns"))))
+					if ((!StringHelper.GD(context.GetVariable("SPSelectColumns"))))
 					{
 						RequestData.AI("fields", context.GetVariable("SPSelectColumns"));
 					}
@@ -171,14 +171,14 @@ namespace ODataProvider
 					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
 				}
 				/// # Additional query options.
-				if ((!StringUtil.GD(context.GetVariable("QueryOptions"))))
+				if ((!StringHelper.GD(context.GetVariable("QueryOptions"))))
 				{
 					RequestData.AI("queryoptions", context.GetVariable("QueryOptions"));
 				}
 				/// set pagesize for the query.
-				if ((!StringUtil.GD(Connection.GetConnectionProperty("pagesize"))))
+				if ((!StringHelper.GD(Connection.GetConnectionProperty("pagesize"))))
 				{
-					int pageSize = StringUtil.ss(Connection.GetConnectionProperty("pagesize"), -1);
+					int pageSize = StringHelper.ss(Connection.GetConnectionProperty("pagesize"), -1);
 					/// Do not return more than maxrows if specified.
 					if (((this.maxRows > -1) && (rowsPushed + pageSize) > this.maxRows)) 
 					{
@@ -199,11 +199,11 @@ namespace ODataProvider
 		{
 			int pageSize = 1000;
 			bool done = false;
-			bool createMultiLookupIdColumns = StringUtil.sh(Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
-			bool createIdColumns = StringUtil.sh(Connection.GetConnectionProperty("createidcolumns"), true);
-			if (!StringUtil.GD(Connection.GetConnectionProperty("pagesize")))
+			bool createMultiLookupIdColumns = StringHelper.sh(Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
+			bool createIdColumns = StringHelper.sh(Connection.GetConnectionProperty("createidcolumns"), true);
+			if (!StringHelper.GD(Connection.GetConnectionProperty("pagesize")))
 			{
-				pageSize = StringUtil.GR(Connection.GetConnectionProperty("pagesize"));
+				pageSize = StringHelper.GR(Connection.GetConnectionProperty("pagesize"));
 			}
 			ColumnIndexMap index = new ColumnIndexMap();
 			int ordinal=0;
@@ -213,7 +213,7 @@ namespace ODataProvider
 				ObjectList2 names = (ObjectList2)(columnNamesByKey.r(keys.DS()));
 				for (int n = 0; n < names.F(); n++)
 				{
-					index.s(StringUtil.GO((string)names.vS(n)), ordinal);
+					index.s(StringHelper.GO((string)names.vS(n)), ordinal);
 					ordinal=ordinal+1;
 				}
 			}
@@ -296,7 +296,7 @@ namespace ODataProvider
 								if (value.IndexOf(";#") > 0)
 								{
 									value = StringHelper.a(value, 0, value.IndexOf(";#"));
-									if (!StringUtil.WO(value))
+									if (!StringHelper.WO(value))
 									{
 										value = null;
 									}
@@ -306,7 +306,7 @@ namespace ODataProvider
 									value = null;
 								}
 							} 
-							else if (StringUtil.sN("file", dataType))
+							else if (StringHelper.sN("file", dataType))
                             {
 								///
 								/// For MS Online and others in EncodedAbsUrl
@@ -322,7 +322,7 @@ namespace ODataProvider
 							///(Put in the index whose ordinal is looked up
 							///by the column name)
 							///
-							row.a((int)index.r(StringUtil.GO(columnName)), value);
+							row.a((int)index.r(StringHelper.GO(columnName)), value);
 							///Key Value
 							row = AddExtraColumnValues(index, row, columnName, value); 
 						}
@@ -546,7 +546,7 @@ namespace ODataProvider
 				/// Get Column Names.
 				String columnList = this.StateStore.a(this.Query.GetStatement()).ToLower();
 				///Get all of the columns from the query.
-				ItemList2<string> queryColumns = StringUtil.Wf(StringHelper.G(columnList,","));
+				ItemList2<string> queryColumns = StringHelper.Wf(StringHelper.G(columnList,","));
 				try
 				{
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
@@ -722,9 +722,9 @@ namespace ODataProvider
 			string operationName = context.GetVariable("operationname");
 			//Adds the list to datalist.
 			RequestData.AI("nextpage", RequestData.Dk("rows@next"));
-			if ((!StringUtil.GD(context.GetVariable("id"))))
+			if ((!StringHelper.GD(context.GetVariable("id"))))
 			{
-				string[] idParts = StringUtil.sZ(context.GetVariable("id"), "|");
+				string[] idParts = StringHelper.sZ(context.GetVariable("id"), "|");
 				if ((idParts.Length != 2))
 				{
 					throw (ErrorMessages.CreateError("SharePoint Exception", "Invalid Id.", new object[0]));
@@ -867,15 +867,15 @@ namespace ODataProvider
 				ResultRow column = (ResultRow)PendingErrors.vS(i);
 				if ((column.m("sps:name").ToLower().Equals(columnName.ToLower())))
 				{
-					if ((!StringUtil.GD(column.m("sps:termstoreid"))))
+					if ((!StringHelper.GD(column.m("sps:termstoreid"))))
 					{
 						termStoreId = column.m("sps:termstoreid");
 					}
-					if ((!StringUtil.GD(column.m("sps:termsetid"))))
+					if ((!StringHelper.GD(column.m("sps:termsetid"))))
 					{
 						termSetId = column.m("sps:termsetid");
 					}
-					if ((!StringUtil.GD(column.m("sps:anchorid"))))
+					if ((!StringHelper.GD(column.m("sps:anchorid"))))
 					{
 						anchorId = column.m("sps:anchorid");
 					}
@@ -884,7 +884,7 @@ namespace ODataProvider
 
 			}
 
-			if ((!StringUtil.GD(termStoreId) && !StringUtil.GD(termSetId)))
+			if ((!StringHelper.GD(termStoreId) && !StringHelper.GD(termSetId)))
 			{
 				///Add the list to datalist.
 				RequestData.AI("termstoreid", termStoreId);
@@ -906,7 +906,7 @@ namespace ODataProvider
 			for (int i = 0; i < PendingErrors.F(); i++)
 			{
 				ResultRow term = (ResultRow)PendingErrors.vS(i);
-				if ((StringUtil.GD(term.m(""))))
+				if ((StringHelper.GD(term.m(""))))
 					continue;
 				ResultRow result = ((IRowBuilder)Context.GetWorkItem()).O();
 				result.rH(term.V());
@@ -968,7 +968,7 @@ namespace ODataProvider
             // Get information.
             base.Initialize(context);
             string objectName = context.GetVariable("ObjectName");
-            if (StringUtil.GD(objectName))
+            if (StringHelper.GD(objectName))
             {
                 throw (ErrorMessages.CreateError("SharePoint Exception", "The ObjectName must be specified.", new object[0]));
             }
@@ -983,7 +983,7 @@ namespace ODataProvider
                 ///
                 BuilderState assignment = assignments.Items.K(i);
                 RoleMemberReader reader = new RoleMemberReader();
-                if (!StringUtil.GD(assignment.Dk("MemberDeferred")))
+                if (!StringHelper.GD(assignment.Dk("MemberDeferred")))
                 {
                     RequestData.AI("MemberDeferred", assignment.Dk("MemberDeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleAssignmentMemberActivity(), RequestData, reader);
@@ -1007,7 +1007,7 @@ namespace ODataProvider
                 /// Role List
                 ///
                 context.SetProperty("Mask", reader.GetPermissionMask());
-                bool isUser = StringUtil.sN(reader.Member.m("type"), "sp.user");
+                bool isUser = StringHelper.sN(reader.Member.m("type"), "sp.user");
                 context.SetProperty("MemberIsUser", isUser + "");
                 context.SetProperty("MemberGlobal", !isUser + "");
                 ///
@@ -1057,7 +1057,7 @@ namespace ODataProvider
                 foreach (Object binding in bindings)
                 {
                     BuilderState row = (BuilderState)binding;
-                    mask = mask | StringUtil.sU(row.Dk("PermissionLow"), 0L);
+                    mask = mask | StringHelper.sU(row.Dk("PermissionLow"), 0L);
                 }
                 long value = mask;
                 string result = "" + value;

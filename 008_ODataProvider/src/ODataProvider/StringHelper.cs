@@ -9,6 +9,35 @@ namespace ODataProvider
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool GD(string text) { return string.IsNullOrEmpty(text); }
 
+		/// <summary>
+		/// Whether a metadata name filter is a LIKE pattern (null, or an unescaped % or _); when it is
+		/// not, the name it stands for (escapes removed, backslash escapes the next character) is
+		/// written to the builder, if one is given.
+		/// </summary>
+		public static bool eU(string filter, System.Text.StringBuilder name)
+		{
+			if (filter == null) return true;
+			System.Text.StringBuilder literal = new System.Text.StringBuilder();
+			for (int i = 0; i < filter.Length; i++)
+			{
+				char c = filter[i];
+				if (c == '\\' && i + 1 < filter.Length) { literal.Append(filter[++i]); continue; }
+				if (c == '%' || c == '_') return true;
+				literal.Append(c);
+			}
+			if (name != null) name.Append(literal.ToString());
+			return false;
+		}
+
+		/// <summary>The parts of the text between the separators, trimmed, empty ones left out; none for null.</summary>
+		public static string[] Uw(string text, char separator)
+		{
+			if (text == null) return new string[0];
+			System.Collections.Generic.List<string> parts = new System.Collections.Generic.List<string>();
+			foreach (string part in text.Split(separator)) if (part.Trim().Length > 0) parts.Add(part.Trim());
+			return parts.ToArray();
+		}
+
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
 
