@@ -260,7 +260,7 @@ namespace GoogleSheets {
 				if (!StringHelper.K(row.Hr("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
 				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
-				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), row.Hr("info:columnsize"), list.Count,
+				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), ErrorContext.YI(row.Hr("info:columnsize"), "-1"), list.Count,
 					ErrorContext.YI(row.Hr("info:datatype"), "string"), ErrorContext.Ys(row.Hr("info:iskey"), false), true, null, row.Hr("info:description"), null, null,
 					ErrorContext.Ys(row.Hr("info:isreadonly"), false), extra, false));
 			}

@@ -47,5 +47,33 @@ namespace GoogleSheets.Tests {
 				Assert.All(server.Authorizations, a => Assert.Equal("Bearer test-token", a));
 			}
 		}
+
+		/// <summary>
+		/// The Sheets table runs its script: the LISTSHEETS operation reads the spreadsheet named by
+		/// the Spreadsheet setting and gives a row a sheet, with the spreadsheet's id and name.
+		/// </summary>
+		[Fact]
+		public void SelectFromTheSheetsTableListsTheSheetsOfTheSpreadsheet() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target => target.StartsWith("/v4/spreadsheets/1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx?") ? Spreadsheet : null)) {
+				DataConnectionCore connection = new DataConnectionCore("net48");
+				System.Collections.Hashtable settings = new System.Collections.Hashtable();
+				settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+				settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+				settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+				settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+				settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+				connection.SetConnectionPropertyProvider(settings);
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "SELECT * FROM [Sheets]");
+
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(statement.ExecuteResultSet(new QueryParameterCollection()), "Sheets", 0));
+
+				Assert.Equal(1, table.Rows.Count);
+				Assert.Equal("Budget", table.Rows[0]["SpreadsheetName"]);
+				Assert.Equal("Sheet1", table.Rows[0]["SheetName"]);
+				Assert.Equal(100, Convert.ToInt32(table.Rows[0]["RowCount"]));
+			}
+		}
 	}
 }
