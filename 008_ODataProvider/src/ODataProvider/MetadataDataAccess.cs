@@ -326,7 +326,7 @@ namespace ODataProvider {
 					string propertyName = StringHelper.Gs(propertyRow.Dk("PropertyName"));
 					// RTK, OAuthClientId and OAuthClientSecret are skipped, so their Value column
 					// is never filled from the live connection.
-					if (global::StringHelper.e(propertyName, "RTK") || global::StringHelper.e(propertyName, "OAuthClientId") || global::StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
+					if (StringHelper.e(propertyName, "RTK") || StringHelper.e(propertyName, "OAuthClientId") || StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
 					if (propertyNames.Contains(propertyName))
 					{
 						propertyTable.h(i).AI("Value", connection.GetConnectionProperty(propertyName));
@@ -1891,13 +1891,13 @@ namespace ODataProvider {
 					if (text != null)
 					{
 						bool matches = false;
-						if (global::StringHelper.e(opStr, "LIKE"))
+						if (StringHelper.e(opStr, "LIKE"))
 						{
 							matches = PatternMatcher.G(text, StringHelper.GA(value));
 						}
 						else if (opStr.Equals("="))
 						{
-							matches = global::StringHelper.e(text, value);
+							matches = StringHelper.e(text, value);
 						}
 						if (matches)
 						{
@@ -2366,7 +2366,7 @@ namespace ODataProvider {
 				while (enumerator.MoveNext())
 				{
 					EvdeFen.Sql.SqlColumn current = enumerator.Current;
-					if (global::StringHelper.e(indexName, current.GetAlias()) || global::StringHelper.e(indexName, current.GetColumnName()))
+					if (StringHelper.e(indexName, current.GetAlias()) || StringHelper.e(indexName, current.GetColumnName()))
 					{
 						columnName = current.GetColumnName();
 						alias = current.GetAlias();
@@ -2382,7 +2382,7 @@ namespace ODataProvider {
 				}
 			}
 			string value = GetIndexedValue(select, columnName, parameters, ignoreOperator);
-			if (value == null && !global::StringHelper.e(columnName, alias))
+			if (value == null && !StringHelper.e(columnName, alias))
 			{
 				return GetIndexedValue(select, alias, parameters, ignoreOperator);
 			}
