@@ -614,7 +614,7 @@ namespace ODataProvider {
 					// When the cache holds no result rows, the last result is read from the
 					// helper's LastResultInfo instead. If that read fails, an empty list is
 					// returned instead of an error.
-					ConnectionHelper helper = connection.GetConnectionHelper();
+					ConnectionInfo helper = connection.GetConnectionHelper();
 					IResultSet iResultSet;
 					ColumnCollection resultInfo;
 					try
