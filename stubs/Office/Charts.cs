@@ -105,15 +105,15 @@ namespace Microsoft.Office.Interop.Excel
         }
     }
 
-    /// <summary>A block of cells of a sheet.</summary>
+    /// <summary>A block of cells of a sheet, seen as cells, as rows or as columns.</summary>
     public class Range : IEnumerable
     {
         private readonly Worksheet _sheet;
-        private readonly bool _byColumns;
+        private readonly int _kind; // 0 cells, 1 rows, 2 columns
 
-        internal Range(Worksheet sheet, int row, int column, int lastRow, int lastColumn, bool byColumns = false)
+        internal Range(Worksheet sheet, int row, int column, int lastRow, int lastColumn, int kind = 0)
         {
-            _sheet = sheet; Row = row; Column = column; LastRow = lastRow; LastColumn = lastColumn; _byColumns = byColumns;
+            _sheet = sheet; Row = row; Column = column; LastRow = lastRow; LastColumn = lastColumn; _kind = kind;
         }
 
         public int Row { get; }
@@ -122,19 +122,43 @@ namespace Microsoft.Office.Interop.Excel
         internal int LastColumn { get; }
         public Worksheet Worksheet { get { return _sheet; } }
 
-        public int Count { get { return _byColumns ? LastColumn - Column + 1 : (LastRow - Row + 1) * (LastColumn - Column + 1); } }
-        public Range Rows { get { return new Range(_sheet, Row, Column, LastRow, LastColumn) { }; } }
-        public Range Columns { get { return new Range(_sheet, Row, Column, LastRow, LastColumn, true); } }
-        public Range Cells { get { return this; } }
+        public int Count
+        {
+            get { return _kind == 1 ? LastRow - Row + 1 : _kind == 2 ? LastColumn - Column + 1 : (LastRow - Row + 1) * (LastColumn - Column + 1); }
+        }
 
-        /// <summary>The cell at (row, column) counted from this block's first cell.</summary>
+        public Range Rows { get { return new Range(_sheet, Row, Column, LastRow, LastColumn, 1); } }
+        public Range Columns { get { return new Range(_sheet, Row, Column, LastRow, LastColumn, 2); } }
+        public Range Cells { get { return new Range(_sheet, Row, Column, LastRow, LastColumn); } }
+
+        /// <summary>The cell at (row, column) counted from this block's first cell; with one index, that row or column.</summary>
         public Range this[object RowIndex, object ColumnIndex = null]
         {
             get
             {
-                int r = Convert.ToInt32(RowIndex), c = ColumnIndex == null ? 1 : Convert.ToInt32(ColumnIndex);
-                return new Range(_sheet, Row + r - 1, Column + c - 1, Row + r - 1, Column + c - 1);
+                int a = Convert.ToInt32(RowIndex);
+                if (ColumnIndex == null && _kind == 1) return new Range(_sheet, Row + a - 1, Column, Row + a - 1, LastColumn);
+                if (ColumnIndex == null && _kind == 2) return new Range(_sheet, Row, Column + a - 1, LastRow, Column + a - 1);
+                int c = ColumnIndex == null ? 1 : Convert.ToInt32(ColumnIndex);
+                return new Range(_sheet, Row + a - 1, Column + c - 1, Row + a - 1, Column + c - 1);
             }
+        }
+
+        /// <summary>Deletes the block's cells; the cells to the right (whole columns) or below move up.</summary>
+        public void Delete(object Shift = null)
+        {
+            bool columns = _kind == 2 || (Row == 1 && LastRow == Worksheet.MaxRows);
+            var moved = new Dictionary<Tuple<int, int>, object>();
+            foreach (KeyValuePair<Tuple<int, int>, object> kv in _sheet.Values)
+            {
+                int r = kv.Key.Item1, c = kv.Key.Item2;
+                if (Contains(kv.Key)) continue;
+                if (columns && c > LastColumn && r >= Row && r <= LastRow) c -= LastColumn - Column + 1;
+                else if (!columns && r > LastRow && c >= Column && c <= LastColumn) r -= LastRow - Row + 1;
+                moved[Tuple.Create(r, c)] = kv.Value;
+            }
+            _sheet.Values.Clear();
+            foreach (KeyValuePair<Tuple<int, int>, object> kv in moved) _sheet.Values[kv.Key] = kv.Value;
         }
 
         public object Value
