@@ -18,7 +18,7 @@ namespace ODataProvider
         /// A task that throws is logged at level 4 and does not stop the rest. All tasks are
         /// removed afterwards, so a second call does nothing.
         /// </summary>
-        public void RunAll()
+        public override void RunAll()
         {
             KeyEnumerator keys = this.tasks.b();
             while (keys.Dn())
@@ -39,7 +39,7 @@ namespace ODataProvider
             this.tasks.Clear();
         }
 
-        public TokenStoreBase Find(string a)
+        public override TokenStoreBase Find(string a)
         {
             if (this.tasks.ContainsKey(a))
             {
@@ -56,7 +56,7 @@ namespace ODataProvider
         /// <summary>
         /// Registration goes through O, so what a duplicate name does is decided by the dictionary.
         /// </summary>
-        public void Register(string a, TokenStoreBase b)
+        public override void Register(string a, TokenStoreBase b)
         {
             this.tasks.O(a, b);
         }

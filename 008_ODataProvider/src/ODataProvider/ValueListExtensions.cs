@@ -31,6 +31,9 @@ namespace ODataProvider
 		/// <summary>Puts the value under the key (the connection's option table, SharePointConnection.SetConnectionProperty).</summary>
 		public static void s<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key, TValue value) { map[key] = value; }
 
+		/// <summary>Removes the key and its value.</summary>
+		public static void h<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key) { map.Remove(key); }
+
 		/// <summary>The value under the key, or the default when there is none.</summary>
 		public static TValue Get<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key) { return e(map, key); }
 
