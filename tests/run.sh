@@ -12,7 +12,7 @@ for proj in tests/*/*.*proj; do
   dll=$(dirname "$proj")/bin/Debug/net48/$name.dll
   grep -qE '<Fact|\[Fact|<Theory|\[Theory' -r "$(dirname "$proj")" --include=*.cs --include=*.vb || { echo "$name: no tests yet"; continue; }
   echo "== $name"
-  mono "$runner" "$dll" -noappdomain -xml "tests/results/$name.xml" || status=1
+  timeout 900 mono "$runner" "$dll" -noappdomain -parallel none -xml "tests/results/$name.xml" || status=1
 done
 python3 - <<'PY'
 import glob, xml.etree.ElementTree as ET
