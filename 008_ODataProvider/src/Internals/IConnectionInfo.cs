@@ -1,0 +1,11 @@
+using System;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The data connection as information about itself (SharePointConnection2 takes this role; none of its members is called yet).
+	/// </summary>
+	internal interface IConnectionInfo
+	{
+	}
+}
