@@ -150,4 +150,53 @@ namespace ODataProvider
 			if (logger != null) logger.SetSink(sink);
 		}
 	}
+
+	/// <summary>A writer the log lines of a connection are handed to, one line at a time.</summary>
+	internal sealed class LogWriter
+	{
+		private readonly TextWriter writer;
+
+		public LogWriter(TextWriter writer) { this.writer = writer; }
+
+		/// <summary>Writes the line.</summary>
+		public void X(string message)
+		{
+			lock (this.writer)
+			{
+				this.writer.WriteLine(message);
+				this.writer.Flush();
+			}
+		}
+	}
+
+	/// <summary>The connection's logger over a log writer: levels up to the verbosity (and level -1) go to the writer.</summary>
+	internal sealed class eI : ILogger
+	{
+		private readonly LogWriter writer;
+		private readonly int verbosity;
+
+		public eI(LogWriter writer, int verbosity)
+		{
+			this.writer = writer;
+			this.verbosity = verbosity;
+		}
+
+		public void Log(int logLevel, string code, string message)
+		{
+			if (logLevel != -1 && logLevel > this.verbosity) return;
+			this.writer.X(StringHelper.GD(code) ? message : code + "\t" + message);
+		}
+
+		public void Log(int logLevel, string code, byte[] message) { this.Log(logLevel, code, message, 0, message == null ? 0 : message.Length); }
+
+		public void Log(int logLevel, string code, byte[] message, int offset, int length)
+		{
+			if (message == null) return;
+			this.Log(logLevel, code, System.Text.Encoding.UTF8.GetString(message, offset, length));
+		}
+
+		public void Log(int logLevel, string code, string format, string[] args) { this.Log(logLevel, code, args == null || args.Length == 0 ? format : string.Format(format, (object[])args)); }
+
+		public void LogException(int verbosity, string code, Exception ex) { this.Log(verbosity, code, ex == null ? "" : ex.ToString()); }
+	}
 }
