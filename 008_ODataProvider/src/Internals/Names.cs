@@ -30,6 +30,14 @@ namespace ODataProvider
 			}
 			return value;
 		}
+
+		private static string foreignKeyNameFormat = "FK_{0}_{1}_REF_{2}_{3}";
+
+		/// <summary>The name a foreign key is given from its column and the column it refers to (the catalog and schema take no part).</summary>
+		public static string N(EvdeFen.Sql.ColumnInfo column, string pkCatalog, string pkSchema, string pkTable, string pkColumn)
+		{
+			return string.Format(foreignKeyNameFormat, column.GetTableName(), column.GetColumnName(), pkTable, pkColumn);
+		}
 	}
 }
 
