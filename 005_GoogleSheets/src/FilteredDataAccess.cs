@@ -1,6 +1,7 @@
 using EvdeFen.Sql;
 using System;
 using System.Data;
+using StatementType = EvdeFen.Sql.StatementType;
 
 namespace GoogleSheets
 {

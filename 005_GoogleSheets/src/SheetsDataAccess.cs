@@ -8,9 +8,9 @@ using RequestParameters = SharePointProvider.RequestParameters;
 
 namespace GoogleSheets {
 	internal static partial class ConnectionHelpers {
-		/// <summary>The data-access chain of a connection: the connector's own access at its bottom.</summary>
+		/// <summary>The data-access chain of a connection: the key-filter layer over the connector's own access at its bottom.</summary>
 		public static IDataAccess CreateDataAccess(IDataConnection connection, DataAccessOptions options, IDataAccess next) {
-			return new SheetsDataAccess(connection, next);
+			return new FilteredDataAccess(connection, new SheetsDataAccess(connection, next));
 		}
 	}
 

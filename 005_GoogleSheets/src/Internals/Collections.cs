@@ -41,6 +41,10 @@ namespace GoogleSheets {
 		}
 
 		public int B() { return Count; }
+		/// <summary>Puts a value under a key (R without the replaced value).</summary>
+		public void Put(TKey key, TValue value) { this[key] = value; }
+		/// <summary>Whether a key of any type is in the map.</summary>
+		public bool ContainsKey(object key) { return key is TKey && base.ContainsKey((TKey)key); }
 		/// <summary>Removes a key.</summary>
 		public void B(TKey key) { Remove(key); }
 
