@@ -146,7 +146,35 @@ namespace RSS.Tests
                 Assert.Single(data.Rows);
                 Assert.Equal("http://127.0.0.1/img/1.jpg", data.Rows[0]["EnclosureUrl"]);
                 Assert.Throws<RSSException>(() => new RSSCommand("SELECT * FROM [Other]", connection).ExecuteReader());
+            }
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss") + ";SupportEnhancedSQL=false"))
+            {
                 Assert.Throws<NotSupportedException>(() => new RSSCommand("SELECT * FROM [Local_News_Today] WHERE title = 'x'", connection).ExecuteReader());
+            }
+        }
+
+        [Fact]
+        public void WhereAndOrderByAreTakenInMemoryOverTheFeedsItems()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss")))
+            {
+                DataTable data = new DataTable();
+                new RSSDataAdapter("SELECT title, EnclosureURL FROM [Local_News_Today] WHERE EnclosureURL IS NULL OR title LIKE 'F%'", connection).Fill(data);
+                Assert.Equal(new[] { "First story", "Second story" }, data.Rows.Cast<DataRow>().Select(r => (string)r["title"]).ToArray());
+
+                RSSCommand command = new RSSCommand("SELECT title FROM [Local_News_Today] WHERE PubDate > @after ORDER BY title DESC", connection);
+                command.Parameters.Add(new RSSParameter("@after", "2003-06-10T12:00:00"));
+                data = new DataTable();
+                new RSSDataAdapter(command).Fill(data);
+                Assert.Equal(new[] { "Second story" }, data.Rows.Cast<DataRow>().Select(r => (string)r["title"]).ToArray());
+
+                data = new DataTable();
+                new RSSDataAdapter("SELECT title FROM [Local_News_Today] ORDER BY PubDate DESC LIMIT 1", connection).Fill(data);
+                Assert.Equal("Second story", data.Rows[0]["title"]);
+
+                Assert.Throws<RSSException>(() => new RSSCommand("SELECT * FROM [Local_News_Today] WHERE Missing = 1", connection).ExecuteReader());
             }
         }
 

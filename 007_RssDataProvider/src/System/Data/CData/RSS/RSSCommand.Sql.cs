@@ -1,50 +1,42 @@
 namespace System.Data.CData.RSS
 {
-    using System.Collections.Generic;
+    using System.Data.Common;
     using EvdeFen.Sql;
+    using RssDataProvider;
 
     public partial class RSSCommand
     {
         /// <summary>
-        /// Reads a SELECT of the feed table with the SQL engine: its table, its columns (names or
-        /// *) and its LIMIT. The feed is read as it is: a WHERE, ORDER BY, GROUP BY, join,
-        /// DISTINCT or computed column is refused.
+        /// Runs the command through the connection's data-access chain: a SQL statement (Text) as
+        /// the SQL engine parses it, or SELECT * of the table named (TableDirect). The parameters
+        /// go with it, by name.
         /// </summary>
-        partial void ParseSelect(ref string table, ref List<string> columns, ref int limit)
+        private FeedResultSet Execute(FeedConnection feed, CommandBehavior behavior)
         {
-            SqlParser parser = SqlParser.Parse(commandText);
-            if (parser.failedParseException != null)
+            SqlParser query;
+            switch (commandType)
             {
-                throw new RSSException("Invalid query: " + parser.failedParseException.Message, parser.failedParseException);
+                case CommandType.TableDirect:
+                    SqlSelectStatement all = new SqlSelectStatement();
+                    all.SetTable(new SqlTable(commandText.Trim().Trim('[', ']')));
+                    SqlCollection<SqlColumn> star = new SqlCollection<SqlColumn>();
+                    star.Add(new SqlWildcardColumn());
+                    all.SetColumns(star);
+                    query = new SqlParser(all);
+                    break;
+                case CommandType.Text:
+                    query = SqlParser.Parse(commandText);
+                    if (query.failedParseException != null)
+                    {
+                        throw new RSSException("Invalid query: " + query.failedParseException.Message, query.failedParseException);
+                    }
+                    break;
+                default:
+                    throw new NotSupportedException("The feed has no stored procedures.");
             }
-            SqlQueryStatement select = parser.GetSelect();
-            if (select == null)
-            {
-                throw new NotSupportedException("The feed is read-only: only SELECT statements are supported.");
-            }
-            if (select.IsJoinQuery() || select.GetCriteria() != null || select.IsDistinct()
-                || (select.GetOrderBy() != null && select.GetOrderBy().Size() > 0)
-                || (select.GetGroupBy() != null && select.GetGroupBy().Size() > 0)
-                || select.GetOffset() > 0)
-            {
-                throw new NotSupportedException("Only SELECT columns FROM the feed table [LIMIT n] is supported.");
-            }
-            table = select.GetTableName();
-            limit = select.GetLimit();
-            List<string> names = new List<string>();
-            foreach (SqlColumn column in select.GetColumns())
-            {
-                if (column is SqlWildcardColumn)
-                {
-                    return;
-                }
-                if (!(column is SqlGeneralColumn) || column.GetValueExpr() != null || column.HasAlias())
-                {
-                    throw new NotSupportedException("Only column names and * can be selected.");
-                }
-                names.Add(column.GetColumnName());
-            }
-            columns = names;
+            QueryParameterCollection values = new QueryParameterCollection();
+            foreach (DbParameter p in parameters) values.Add(new QueryParameter(p.ParameterName, p.Value));
+            return (FeedResultSet)feed.GetDbAccess().ExecuteQuery(new SQLQuery(query, (int)commandType), values, (int)behavior);
         }
     }
 }

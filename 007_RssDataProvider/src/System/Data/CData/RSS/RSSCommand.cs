@@ -107,56 +107,18 @@ namespace System.Data.CData.RSS
             FeedConnection feed = connection.Feed;
             try
             {
-                string table;
-                List<string> columns = null;
-                int limit = -1;
-                switch (commandType)
-                {
-                    case CommandType.TableDirect:
-                        table = commandText.Trim().Trim('[', ']');
-                        break;
-                    case CommandType.Text:
-                        table = null;
-                        ParseSelect(ref table, ref columns, ref limit);
-                        if (table == null) throw new NotSupportedException("SQL statements are read by the SQL engine, which this build does not hold yet: use CommandType.TableDirect.");
-                        break;
-                    default:
-                        throw new NotSupportedException("The feed has no stored procedures.");
-                }
-                if (!string.Equals(table, feed.GetTableName(), StringComparison.OrdinalIgnoreCase))
-                {
-                    throw new RSSException("Table not found: " + table + ".");
-                }
-                List<FeedColumn> all = FeedColumn.Of(feed.GetColumns());
-                List<FeedColumn> selected = all;
-                if (columns != null)
-                {
-                    selected = new List<FeedColumn>();
-                    foreach (string name in columns)
-                    {
-                        FeedColumn c = all.Find(x => string.Equals(x.Name, name, StringComparison.OrdinalIgnoreCase));
-                        if (c == null) throw new RSSException("Column not found: " + name + ".");
-                        selected.Add(c);
-                    }
-                }
-                ItemList<ConfigReader> rows = (behavior & CommandBehavior.SchemaOnly) != 0 ? new ItemList<ConfigReader>() : feed.GetFeed();
-                int max = StringUtil2.ToInt(feed.GetConnectionProperty("MaxRows"), -1);
-                if (limit < 0 || (max >= 0 && max < limit)) limit = max;
+                FeedResultSet result = Execute(feed, behavior);
+                ItemList<ConfigReader> rows = result.Rows;
+                int limit = StringUtil2.ToInt(feed.GetConnectionProperty("MaxRows"), -1);
                 if (limit >= 0 && rows.Count > limit) rows.RemoveRange(limit, rows.Count - limit);
                 if ((behavior & CommandBehavior.SingleRow) != 0 && rows.Count > 1) rows.RemoveRange(1, rows.Count - 1);
-                return new RSSDataReader(selected, rows, (behavior & CommandBehavior.CloseConnection) != 0 ? connection : null);
+                return new RSSDataReader(result.Columns, rows, (behavior & CommandBehavior.CloseConnection) != 0 ? connection : null);
             }
             catch (Exception e) when (!(e is DbException) && !(e is NotSupportedException) && !(e is InvalidOperationException))
             {
                 throw RSSException.Wrap(e);
             }
         }
-
-        /// <summary>
-        /// Reads a SELECT statement: the table, the columns (null for *), the row limit (-1 for
-        /// none). Written in RSSCommand.Sql.cs on the SQL engine.
-        /// </summary>
-        partial void ParseSelect(ref string table, ref List<string> columns, ref int limit);
 
         protected override DbDataReader ExecuteDbDataReader(CommandBehavior behavior) => ExecuteReader(behavior);
 

@@ -1,0 +1,309 @@
+namespace RssDataProvider
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Data;
+    using System.Data.CData.RSS;
+    using EvdeFen.Sql;
+
+    // The layers of the data-access chain that ProviderRegistry.CreateDataAccess builds over the
+    // feed connection: LinqToRSSResources over NullCachingQueue (over TableMapper when
+    // SupportEnhancedSQL is on) over MapCachingProperties.
+
+    /// <summary>
+    /// The bottom of the chain: the feed's metadata and the SELECT of the feed table, run by the
+    /// registered feed procedures. The feed is read as it comes: the statement's columns and LIMIT
+    /// only; what needs the rows processed (WHERE, ORDER BY, OFFSET) is refused here.
+    /// </summary>
+    internal class MapCachingProperties : ProxyIDataAccess
+    {
+        private readonly FeedConnection feed;
+
+        public MapCachingProperties(IDataConnection connection, IDataAccess next) : base(connection, next)
+        {
+            feed = (FeedConnection)connection;
+        }
+
+        public override DbOption GetDbOption() => feed.GetDbOption();
+
+        public override TableInfo[] GetTables(string catalog, string schema, string table) => feed.GetTables(catalog, schema, table);
+
+        public override TableInfo[] GetViews(string catalog, string schema, string view) => feed.GetViews(catalog, schema, view);
+
+        public override ColumnInfo[] GetColumns(string catalog, string schema, string table) => feed.GetColumns(catalog, schema, table);
+
+        public override void TestConnection() => feed.Test();
+
+        public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
+        {
+            SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+            if (select == null)
+            {
+                throw new NotSupportedException("The feed is read-only: only SELECT statements are supported.");
+            }
+            if (select.IsJoinQuery() || select.GetCriteria() != null || select.IsDistinct() || !IsEmpty(select.GetOrderBy())
+                || !IsEmpty(select.GetGroupBy()) || select.GetOffset() > 0)
+            {
+                throw new NotSupportedException("Only SELECT columns FROM the feed table [LIMIT n] is supported (WHERE, ORDER BY and OFFSET with SupportEnhancedSQL).");
+            }
+            string table = select.GetTableName();
+            if (!StringUtil2.EqualsIgnoreCase(table, feed.GetTableName()))
+            {
+                throw new RSSException("Table not found: " + table + ".");
+            }
+            List<FeedColumn> columns = FeedResultSet.Select(select, FeedColumn.Of(feed.GetColumns()));
+            ItemList<ConfigReader> rows = (behavior & (int)CommandBehavior.SchemaOnly) != 0 ? new ItemList<ConfigReader>() : feed.GetFeed();
+            int limit = select.GetLimit();
+            if (limit >= 0 && rows.Count > limit) rows.RemoveRange(limit, rows.Count - limit);
+            return new FeedResultSet(columns, rows, feed, table);
+        }
+
+        internal static bool IsEmpty<T>(SqlCollection<T> items) => items == null || items.Size() == 0;
+    }
+
+    /// <summary>The caching layer with no cache: every call goes on to the layer below.</summary>
+    internal class NullCachingQueue : ProxyIDataAccess
+    {
+        public NullCachingQueue(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+    }
+
+    /// <summary>The top layer of the chain: every call goes on to the layer below.</summary>
+    internal class LinqToRSSResources : ProxyIDataAccess
+    {
+        public LinqToRSSResources(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+    }
+
+    /// <summary>
+    /// The in-memory layer of SupportEnhancedSQL: a SELECT of the feed table with a WHERE, an
+    /// ORDER BY or an OFFSET reads all the table's rows from the layer below, keeps those its WHERE
+    /// holds for (parameters bound by name), sorts them, skips the OFFSET, keeps the LIMIT and
+    /// gives the statement's columns. Other statements go on to the layer below.
+    /// </summary>
+    internal class TableMapper : ProxyIDataAccess
+    {
+        public TableMapper(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+        public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
+        {
+            SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+            if (select == null || select.IsJoinQuery() || select.IsDistinct() || !MapCachingProperties.IsEmpty(select.GetGroupBy())
+                || (select.GetCriteria() == null && MapCachingProperties.IsEmpty(select.GetOrderBy()) && select.GetOffset() <= 0))
+            {
+                return base.ExecuteQuery(sqlQuery, parameters, behavior);
+            }
+            SqlSelectStatement all = new SqlSelectStatement();
+            all.SetTable(select.GetTable());
+            SqlCollection<SqlColumn> star = new SqlCollection<SqlColumn>();
+            star.Add(new SqlWildcardColumn());
+            all.SetColumns(star);
+            FeedResultSet source = (FeedResultSet)base.ExecuteQuery(new SQLQuery(new SqlParser(all), sqlQuery.GetCommandType()), parameters, behavior);
+
+            Dictionary<string, FeedColumn> types = new Dictionary<string, FeedColumn>(StringComparer.OrdinalIgnoreCase);
+            foreach (FeedColumn c in source.Columns) types[c.Name] = c;
+            ItemList<ConfigReader> rows = new ItemList<ConfigReader>();
+            foreach (ConfigReader row in source.Rows)
+            {
+                if (select.GetCriteria() == null || IsTrue(Bind(select.GetCriteria(), row, types, parameters).Evaluate())) rows.Add(row);
+            }
+            if (!MapCachingProperties.IsEmpty(select.GetOrderBy()))
+            {
+                rows = Sort(rows, select.GetOrderBy(), types, parameters);
+            }
+            int offset = Math.Max(select.GetOffset(), 0);
+            rows.RemoveRange(0, Math.Min(offset, rows.Count));
+            int limit = select.GetLimit();
+            if (limit >= 0 && rows.Count > limit) rows.RemoveRange(limit, rows.Count - limit);
+            return new FeedResultSet(FeedResultSet.Select(select, source.Columns), rows, connection, select.GetTableName());
+        }
+
+        private static bool IsTrue(SqlValue value) => value.GetValueType() == SqlValueType.BOOLEAN && value.GetValueAsBool(false);
+
+        /// <summary>Rows in the order of the ORDER BY's columns (nulls first when ascending); rows that tie keep their order.</summary>
+        private static ItemList<ConfigReader> Sort(ItemList<ConfigReader> rows, SqlCollection<SqlOrderSpec> orderBy, Dictionary<string, FeedColumn> types, QueryParameterCollection parameters)
+        {
+            List<KeyValuePair<int, ConfigReader>> indexed = new List<KeyValuePair<int, ConfigReader>>();
+            for (int i = 0; i < rows.Count; i++) indexed.Add(new KeyValuePair<int, ConfigReader>(i, rows[i]));
+            indexed.Sort((a, b) =>
+            {
+                foreach (SqlOrderSpec spec in orderBy)
+                {
+                    SqlValue x = Bind(spec.GetExpr(), a.Value, types, parameters).Evaluate();
+                    SqlValue y = Bind(spec.GetExpr(), b.Value, types, parameters).Evaluate();
+                    int c = Compare(x, y);
+                    if (c != 0) return spec.GetOrder() == SortOrder.Desc ? -c : c;
+                }
+                return a.Key.CompareTo(b.Key);
+            });
+            ItemList<ConfigReader> sorted = new ItemList<ConfigReader>();
+            foreach (KeyValuePair<int, ConfigReader> pair in indexed) sorted.Add(pair.Value);
+            return sorted;
+        }
+
+        /// <summary>Two values compared as a WHERE compares them (numbers as numbers, dates as dates, text without case); null first.</summary>
+        private static int Compare(SqlValue x, SqlValue y)
+        {
+            if (x.IsNull() || y.IsNull()) return x.IsNull() == y.IsNull() ? 0 : (x.IsNull() ? -1 : 1);
+            if (IsTrue(new SqlCriteria(new SqlValueExpression(x), ComparisonType.EQUAL, new SqlValueExpression(y)).Evaluate())) return 0;
+            return IsTrue(new SqlCriteria(new SqlValueExpression(x), ComparisonType.SMALLER, new SqlValueExpression(y)).Evaluate()) ? -1 : 1;
+        }
+
+        /// <summary>
+        /// The expression with the row's values in place of its columns and the parameters' values
+        /// in place of its parameters, so that the engine evaluates it.
+        /// </summary>
+        private static SqlExpression Bind(SqlExpression e, ConfigReader row, Dictionary<string, FeedColumn> types, QueryParameterCollection parameters)
+        {
+            if (e == null) return null;
+            if (e is SqlCondition)
+            {
+                SqlCondition c = (SqlCondition)e;
+                return new SqlCondition(Bind(c.GetLeft(), row, types, parameters), c.GetLogicOp(), Bind(c.GetRight(), row, types, parameters));
+            }
+            if (e is SqlConditionNot)
+            {
+                return new SqlConditionNot(Bind(((SqlConditionNot)e).GetCondition(), row, types, parameters));
+            }
+            if (e is SqlCriteria)
+            {
+                SqlCriteria c = (SqlCriteria)e;
+                return new SqlCriteria(Bind(c.GetLeft(), row, types, parameters), c.GetOperator(), Bind(c.GetRight(), row, types, parameters), Bind(c.GetEscape(), row, types, parameters));
+            }
+            if (e is SqlExpressionList)
+            {
+                SqlExpression[] items = ((SqlExpressionList)e).GetExprList();
+                SqlExpression[] bound = new SqlExpression[items.Length];
+                for (int i = 0; i < items.Length; i++) bound[i] = Bind(items[i], row, types, parameters);
+                return new SqlExpressionList(bound);
+            }
+            if (e is SqlValueExpression && ((SqlValueExpression)e).IsParameter() && !e.IsEvaluatable())
+            {
+                string name = ((SqlValueExpression)e).GetParameterName();
+                foreach (QueryParameter p in (IEnumerable<QueryParameter>)parameters ?? new QueryParameter[0])
+                {
+                    if (StringUtil2.EqualsIgnoreCase(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':')))
+                    {
+                        return new SqlValueExpression(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
+                    }
+                }
+                throw new RSSException("Unable to bind the parameter: " + name + ".");
+            }
+            if (e is SqlColumn && !(e is SqlConstantColumn) && !e.IsEvaluatable())
+            {
+                string name = ((SqlColumn)e).GetColumnName();
+                FeedColumn column;
+                if (!types.TryGetValue(name ?? "", out column)) throw new RSSException("Column not found: " + name + ".");
+                string text = row.Get(column.Name);
+                return new SqlValueExpression(text == null ? SqlValue.NULL : new SqlValue(ValueType(column), text));
+            }
+            if (e.IsEvaluatable()) return e;
+            throw new NotSupportedException("The expression " + e + " cannot be evaluated on the feed's rows.");
+        }
+
+        /// <summary>How a column's text compares: by its detected type.</summary>
+        private static SqlValueType ValueType(FeedColumn column)
+        {
+            if (column.Type == typeof(int) || column.Type == typeof(long) || column.Type == typeof(double) || column.Type == typeof(decimal)) return SqlValueType.NUMBER;
+            if (column.Type == typeof(DateTime)) return SqlValueType.DATETIME;
+            if (column.Type == typeof(bool)) return SqlValueType.BOOLEAN;
+            return SqlValueType.STRING;
+        }
+    }
+
+    /// <summary>Rows of the feed table read by a query: its columns and its items.</summary>
+    internal class FeedResultSet : IResultSet
+    {
+        private readonly List<FeedColumn> columns;
+        private readonly ItemList<ConfigReader> rows;
+        private readonly ColumnInfo[] metadata;
+        private int position = -1;
+
+        public FeedResultSet(List<FeedColumn> columns, ItemList<ConfigReader> rows, IDataConnection connection, string table)
+        {
+            this.columns = columns;
+            this.rows = rows;
+            metadata = Describe(columns, connection, table);
+        }
+
+        internal List<FeedColumn> Columns => columns;
+
+        internal ItemList<ConfigReader> Rows => rows;
+
+        /// <summary>The columns a SELECT names (all of them for *); a computed or aliased column is refused.</summary>
+        internal static List<FeedColumn> Select(SqlQueryStatement select, List<FeedColumn> all)
+        {
+            List<FeedColumn> selected = new List<FeedColumn>();
+            foreach (SqlColumn column in select.GetColumns())
+            {
+                if (column is SqlWildcardColumn)
+                {
+                    return all;
+                }
+                if (!(column is SqlGeneralColumn) || column.GetValueExpr() != null || column.HasAlias())
+                {
+                    throw new NotSupportedException("Only column names and * can be selected.");
+                }
+                FeedColumn c = all.Find(x => string.Equals(x.Name, column.GetColumnName(), StringComparison.OrdinalIgnoreCase));
+                if (c == null) throw new RSSException("Column not found: " + column.GetColumnName() + ".");
+                selected.Add(c);
+            }
+            return selected;
+        }
+
+        /// <summary>The columns as the engine describes them.</summary>
+        internal static ColumnInfo[] Describe(List<FeedColumn> columns, IDataConnection connection, string table)
+        {
+            ColumnInfo[] infos = new ColumnInfo[columns.Count];
+            for (int i = 0; i < columns.Count; i++)
+            {
+                FeedColumn c = columns[i];
+                infos[i] = new ColumnInfo(i + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), table, c.Name, DataType(c.Type), c.Size, 0, 0, c.TypeName,
+                    false, false, false, !c.IsKey, true, c.IsKey, false, c.Description, null, null);
+            }
+            return infos;
+        }
+
+        private static int DataType(Type type)
+        {
+            if (type == typeof(int)) return ColumnInfo.DATA_TYPE_INTEGER;
+            if (type == typeof(long)) return ColumnInfo.DATA_TYPE_BIGINT;
+            if (type == typeof(double)) return ColumnInfo.DATA_TYPE_DOUBLE;
+            if (type == typeof(decimal)) return ColumnInfo.DATA_TYPE_DECIMAL;
+            if (type == typeof(bool)) return ColumnInfo.DATA_TYPE_BOOLEAN;
+            if (type == typeof(DateTime)) return ColumnInfo.DATA_TYPE_TIMESTAMP;
+            return ColumnInfo.DATA_TYPE_VARCHAR;
+        }
+
+        public bool Next()
+        {
+            if (position < rows.Count) position++;
+            return position < rows.Count;
+        }
+
+        public bool Previous()
+        {
+            if (position >= 0) position--;
+            return position >= 0;
+        }
+
+        public bool Absolute(int row)
+        {
+            position = Math.Max(-1, Math.Min(row, rows.Count));
+            return position >= 0 && position < rows.Count;
+        }
+
+        public void Close() { position = rows.Count; }
+
+        public ColumnInfo[] GetMetadata() => metadata;
+
+        /// <summary>The text of a column in the current row (null when the item lacks it).</summary>
+        public object GetValue(int colIndex) => rows[position].Get(columns[colIndex].Name);
+
+        public object GetValue(int colIndex, int dataType) => GetValue(colIndex);
+
+        public int GetColumnCount() => columns.Count;
+
+        public int GetRowsAffected() => -1;
+
+        public void AddNextPageWatcher(INextPageWatcher watcher) { }
+    }
+}
