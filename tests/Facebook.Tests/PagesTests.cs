@@ -20,9 +20,11 @@ namespace Facebook.Tests
             return Select(server, "SELECT * FROM Pages WHERE ID=@ID", id);
         }
 
-        private static IResultSet Select(LocalGraphServer server, string sql, string id)
+        private static IResultSet Select(LocalGraphServer server, string sql, string id, params string[] extra)
         {
             ConnectionProperties settings = new ConnectionProperties();
+            for (int i = 0; i + 1 < extra.Length; i += 2)
+                settings.Set(extra[i], extra[i + 1]);
             settings.Set("OAuthAccessToken", "page-token");
             settings.Set("Version", "2.12");
             settings.Set("ProxyServer", "127.0.0.1");
@@ -53,7 +55,7 @@ namespace Facebook.Tests
             string json = "{\"id\":\"20531316728\",\"name\":\"Example Page\",\"category\":\"Company\",\"link\":\"https://www.facebook.com/example\"," +
                           "\"about\":\"About it\",\"description\":\"Described\",\"location\":{\"street\":\"1 Main St\",\"city\":\"Springfield\",\"country\":\"United States\",\"zip\":\"12345\",\"latitude\":37.48,\"longitude\":-122.15}," +
                           "\"phone\":\"555-0100\",\"website\":\"example.com\",\"founded\":\"2004\",\"mission\":\"To connect\",\"fan_count\":1234,\"checkins\":56,\"talking_about_count\":78,\"were_here_count\":90}";
-            using (LocalGraphServer server = new LocalGraphServer(r => json))
+            using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("/me/accounts") ? "{\"data\":[]}" : json))
             {
                 IResultSet result = Select(server, "20531316728");
 
@@ -61,7 +63,10 @@ namespace Facebook.Tests
                 Dictionary<string, object> row = Row(result);
                 Assert.False(result.Next());
 
-                LocalGraphServer.Request request = server.Requests.Single();
+                // The pages the account manages are read first (their tokens replace the user's for them); then the page.
+                Assert.Equal(2, server.Requests.Count);
+                Assert.StartsWith("/v2.12/me/accounts?", server.Requests[0].Target);
+                LocalGraphServer.Request request = server.Requests[1];
                 Assert.Equal("graph.facebook.com:443", request.Host);
                 Assert.Equal("GET", request.Method);
                 Uri target = new Uri("https://graph.facebook.com" + request.Target);
@@ -110,8 +115,50 @@ namespace Facebook.Tests
                 while (result.Next())
                     names.Add((string)result.GetValue(name));
                 Assert.Equal(new[] { "First", "Second", "Third" }, names);
-                Assert.Equal(2, server.Requests.Count);
-                Assert.StartsWith("/v2.12/me/accounts?", server.Requests[0].Target);
+                // The account's pages are read once for their tokens, then listed by the query.
+                Assert.Equal(4, server.Requests.Count);
+                Assert.All(server.Requests, r => Assert.StartsWith("/v2.12/me/accounts?", r.Target));
+            }
+        }
+
+        private static string AccessToken(LocalGraphServer.Request request)
+        {
+            Uri target = new Uri("https://graph.facebook.com" + request.Target);
+            return target.Query.TrimStart('?').Split('&').Select(p => p.Split(new[] { '=' }, 2)).Where(p => p[0] == "access_token").Select(p => Uri.UnescapeDataString(p[1])).Single();
+        }
+
+        [Fact]
+        public void APageTheAccountManagesIsReadWithThePageToken()
+        {
+            using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("/me/accounts")
+                ? "{\"data\":[{\"id\":\"42\",\"username\":\"OurPage\",\"access_token\":\"token-of-42\"}]}"
+                : "{\"id\":\"42\",\"name\":\"Ours\"}"))
+            {
+                IResultSet result = Select(server, "42");
+                Assert.True(result.Next());
+                Assert.Equal("page-token", AccessToken(server.Requests[0]));
+                Assert.Equal("token-of-42", AccessToken(server.Requests.Last()));
+                Assert.Contains("/42/", server.Requests.Last().Target);
+            }
+        }
+
+        [Fact]
+        public void AuthenticateAsPageTakesTheTokenOfThePageNamedAndRefusesOneNotManaged()
+        {
+            Func<LocalGraphServer.Request, string> answer = r => r.Target.Contains("/me/accounts")
+                ? "{\"data\":[{\"id\":\"42\",\"name\":\"Our Page\",\"access_token\":\"token-of-42\"}]}"
+                : "{\"id\":\"7\",\"name\":\"Other\"}";
+            using (LocalGraphServer server = new LocalGraphServer(answer))
+            {
+                IResultSet result = Select(server, "SELECT * FROM Pages WHERE ID=@ID", "7", "AuthenticateAsPage", "our page");
+                Assert.True(result.Next());
+                Assert.Equal("token-of-42", AccessToken(server.Requests.Last()));
+                Assert.Contains("/7/", server.Requests.Last().Target);
+            }
+            using (LocalGraphServer server = new LocalGraphServer(answer))
+            {
+                Exception e = Assert.ThrowsAny<Exception>(() => Select(server, "SELECT * FROM Pages WHERE ID=@ID", "7", "AuthenticateAsPage", "Someone Else").Next());
+                Assert.Contains("Unable to authenticate as Someone Else", e.Message);
             }
         }
     }

@@ -1,13 +1,17 @@
 namespace FacebookConnector
 {
-	/// <summary>The connection's access token and the settings a request takes from the connection.</summary>
+	/// <summary>
+	/// The name the operations call OAuthSettingsBuilder by (y, x, b, P, G, W are its members under
+	/// the callers' names). F is the one step that does not hand on: ApplyConnectionProperties first
+	/// decrypts the embedded client secret, hidden data that is not decoded here, and so fails on every
+	/// call; F copies the same connection settings into the request without that step.
+	/// </summary>
 	internal static class AccessTokenHelper
 	{
-		/// <summary>Whether the token must be fetched first: OAuth is to be started and no token is set.</summary>
+		/// <summary>Whether the connection authenticates as a page (AuthenticateAsPage is set).</summary>
 		public static bool y(ConnectionSession connection)
 		{
-			string initiate = connection.GetConnectionProperty("initiateoauth");
-			return !Strings.vN(initiate) && !Strings.xh(initiate, "OFF") && Strings.vN(b(connection));
+			return OAuthSettingsBuilder.IsPageAuthentication(connection);
 		}
 
 		public static bool NeedsRefresh(ConnectionSession connection)
@@ -15,10 +19,10 @@ namespace FacebookConnector
 			return y(connection);
 		}
 
-		/// <summary>Fetching a token takes the OAuth flow, which is not part of the build.</summary>
+		/// <summary>Puts the access token of the page named by AuthenticateAsPage into the request.</summary>
 		public static void x(IRequestContext context, ConnectionSession connection, IParameterBag parameters)
 		{
-			throw new FilterException("OAuthException", "No OAuthAccessToken is set. Set OAuthAccessToken in the connection string.");
+			OAuthSettingsBuilder.ApplyPageAccessToken(context, connection, parameters);
 		}
 
 		public static void Refresh(IRequestContext context, ConnectionSession connection, IParameterBag parameters)
@@ -26,10 +30,10 @@ namespace FacebookConnector
 			x(context, connection, parameters);
 		}
 
-		/// <summary>The access token.</summary>
+		/// <summary>The access token: OAuthAccessToken, else the persisted one.</summary>
 		public static string b(ConnectionSession connection)
 		{
-			return connection.GetConnectionProperty("oauthaccesstoken");
+			return OAuthSettingsBuilder.GetAccessToken(connection);
 		}
 
 		public static string GetAccessToken(ConnectionSession connection)
@@ -37,16 +41,13 @@ namespace FacebookConnector
 			return b(connection);
 		}
 
-		/// <summary>Puts the access token into a request's inputs.</summary>
+		/// <summary>Puts the token of the account's page the request targets into its inputs.</summary>
 		public static void W(IRequestContext context, ConnectionSession connection, IParameterBag parameters)
 		{
-			if (Strings.vN(parameters.wf("AccessToken")) && !Strings.vN(b(connection)))
-			{
-				parameters.hQ("AccessToken", b(connection));
-			}
+			OAuthSettingsBuilder.ApplyHttpTestFile(context, connection, parameters);
 		}
 
-		/// <summary>Copies the connection settings a request needs into its inputs.</summary>
+		/// <summary>Copies the connection settings a request needs into its inputs (ApplyConnectionProperties without the embedded client).</summary>
 		public static void F(IRequestContext context, IParameterBag parameters)
 		{
 			ConnectionSession connection = context.wh("connection") as ConnectionSession;
@@ -54,45 +55,43 @@ namespace FacebookConnector
 			{
 				return;
 			}
+			DataTypeConverter.CopyConnectionProperties(parameters, connection);
+			parameters.Set("sensitiveurlparams", "access_token");
 			Copy(connection, "oauthaccesstoken", parameters, "AccessToken");
+			Copy(connection, "usemanagedsecurityapi", parameters, "UseManagedSecurityAPI");
 			Copy(connection, "version", parameters, "Version");
-			Copy(connection, "proxyserver", parameters, "proxy_server");
-			Copy(connection, "proxyport", parameters, "proxy_port");
-			Copy(connection, "proxyuser", parameters, "proxy_user");
-			Copy(connection, "proxypassword", parameters, "proxy_password");
-			Copy(connection, "timeout", parameters, "timeout");
-			Copy(connection, "sslservercert", parameters, "sslcert");
+			Copy(connection, "useappsecretproof", parameters, "UseAppsecretProof");
+			Copy(connection, "oauthclientid", parameters, "client_id");
 			Copy(connection, "oauthclientsecret", parameters, "client_secret");
-			Copy(connection, "aggregateformat", parameters, "AggregateFormat");
-			Copy(connection, "supportenhancedsql", parameters, "SupportEnhancedSQL");
+			Copy(connection, "target", parameters, "Target");
+			Copy(connection, "searchterms", parameters, "SearchTerms");
 		}
 
 		private static void Copy(ConnectionSession connection, string property, IParameterBag parameters, string name)
 		{
 			string value = connection.GetConnectionProperty(property);
-			if (!Strings.vN(value) && Strings.vN(parameters.wf(name)))
+			if (!Strings.vN(value))
 			{
 				parameters.hQ(name, value);
 			}
 		}
 
-		/// <summary>The search terms of the query (the SearchTerms input).</summary>
+		/// <summary>The search terms: the SearchTerms input, else the connection's.</summary>
 		public static string P(IRequestContext context, ConnectionSession connection)
 		{
-			return context.wn("SearchTerms");
+			return OAuthSettingsBuilder.GetSearchTerms(context, connection);
 		}
 
-		/// <summary>How page tokens are kept (AuthenticateAsPage).</summary>
+		/// <summary>Whether the stored page token is still good ("new") or must be fetched again ("old").</summary>
 		public static string P(EvdeFen.Sql.IDataConnection connection)
 		{
-			return connection.GetConnectionProperty("authenticateaspage") ?? "";
+			return OAuthSettingsBuilder.GetTokenExpiryText(connection);
 		}
 
 		/// <summary>The target: the Target input, else the connection's Target.</summary>
 		public static string G(IRequestContext context, ConnectionSession connection)
 		{
-			string target = context.wn("Target");
-			return Strings.vN(target) ? connection.GetConnectionProperty("target") ?? "" : target;
+			return OAuthSettingsBuilder.GetTarget(context, connection);
 		}
 	}
 }

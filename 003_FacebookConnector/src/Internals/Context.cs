@@ -23,6 +23,7 @@ namespace FacebookConnector
 		bool wn();
 		void Set(string name, string value);
 		string GetValue(string name);
+		string Get(string name);
 		int GetValueCount(string name);
 		string[] GetNamesLike(string pattern);
 	}
@@ -94,6 +95,7 @@ namespace FacebookConnector
 
 		public void Set(string name, string value) { hQ(name, value); }
 		public string GetValue(string name) { return wf(name); }
+		public string Get(string name) { return wf(name); }
 		public int GetValueCount(string name) { return iZ(name); }
 
 		/// <summary>The names that match a pattern with * wildcards, in the order they were set.</summary>
@@ -242,6 +244,8 @@ namespace FacebookConnector
 		object we(string name);
 		void wo(IRequestHandler handler);
 		string GetInput(string name);
+		string GetString(string name);
+		object GetItem(string name);
 		void SetOutput(string name, string value);
 		void ef(string title, string message);
 		void AddMessage(string title, string message);
@@ -350,6 +354,8 @@ namespace FacebookConnector
 		}
 
 		public string GetInput(string name) { return wn(name); }
+		public string GetString(string name) { return wn(name); }
+		public object GetItem(string name) { return wh(name); }
 		public void SetOutput(string name, string value) { eB(name, value); }
 		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
 		public void AddMessage(string title, string message) { ef(title, message); }

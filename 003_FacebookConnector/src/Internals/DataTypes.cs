@@ -9,6 +9,20 @@ namespace FacebookConnector
 	/// <summary>Maps between ADO.NET types and the engine's type codes and command behaviors.</summary>
 	internal static class DataTypeConverter
 	{
+		/// <summary>Copies the connection's HTTP settings (proxy, timeout, server certificate) into a request's inputs.</summary>
+		public static void CopyConnectionProperties(IParameterBag parameters, IDataConnection connection)
+		{
+			string[,] names = { { "proxyserver", "proxy_server" }, { "proxyport", "proxy_port" }, { "proxyuser", "proxy_user" }, { "proxypassword", "proxy_password" }, { "timeout", "timeout" }, { "sslservercert", "sslcert" }, { "aggregateformat", "AggregateFormat" }, { "supportenhancedsql", "SupportEnhancedSQL" } };
+			for (int i = 0; i < names.GetLength(0); i++)
+			{
+				string value = connection.GetConnectionProperty(names[i, 0]);
+				if (!Strings.vN(value))
+				{
+					parameters.Set(names[i, 1], value);
+				}
+			}
+		}
+
 		public static int GetSQLCommandBehavior(CommandBehavior behavior)
 		{
 			return (int)behavior;

@@ -560,6 +560,7 @@ namespace FacebookConnector
 			IParameterBag input = RowFactory.q();
 			Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 			objects["connection"] = Connection;
+			objects["language.service"] = new ServiceProvider(Connection);
 			if (request != null)
 			{
 				if (request.y() != null)

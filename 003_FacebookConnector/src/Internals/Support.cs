@@ -276,25 +276,28 @@ namespace FacebookConnector
 	/// <summary>The language of the provider's messages.</summary>
 	internal static class Localization
 	{
-		/// <summary>The language messages are translated into.</summary>
-		internal static string apu = "en";
+		/// <summary>The language the message tables translate into.</summary>
+		internal static readonly string apu = "ja";
 
-		public static void SetLanguage(string language)
+		/// <summary>The language of the messages (FacebookConnection sets it).</summary>
+		private static string language = "en";
+
+		public static void SetLanguage(string value)
 		{
-			apu = language;
+			language = value;
 		}
 
 		/// <summary>An error of the given code with the message translated by the table and formatted.</summary>
 		public static FilterException U(MessageLocalizer messages, string code, string format, object[] args)
 		{
-			string text = messages == null ? format : messages.LocalizeMessage(apu, format);
+			string text = messages == null ? format : messages.LocalizeMessage(language, format);
 			return new FilterException(code, MessageFormatter.Format(text, args));
 		}
 
 		/// <summary>Formats a message after the table's translation into the current language.</summary>
 		public static string x(ErrorMessages messages, string key, object[] args)
 		{
-			string text = messages == null ? key : messages.Localize(apu, key);
+			string text = messages == null ? key : messages.Localize(language, key);
 			return MessageFormatter.Format(text, args);
 		}
 	}

@@ -1,0 +1,120 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+
+namespace FacebookConnector
+{
+	/// <summary>
+	/// The script's "language.service" object (PageTokenResolver): iR gives a named set of values;
+	/// "_connection" is the connection's own settings, where the page token is kept (_persist_*).
+	/// </summary>
+	internal sealed class ServiceProvider
+	{
+		private readonly ConnectionSession connection;
+
+		public ServiceProvider(ConnectionSession connection)
+		{
+			this.connection = connection;
+		}
+
+		public IParameterBag iR(string name)
+		{
+			return new ConnectionBag(connection);
+		}
+	}
+
+	/// <summary>The settings of a connection seen as a set of named values: what is set here is a connection property.</summary>
+	internal sealed class ConnectionBag : IParameterBag
+	{
+		private readonly ConnectionSession connection;
+
+		public ConnectionBag(ConnectionSession connection)
+		{
+			this.connection = connection;
+		}
+
+		public string wf(string name) { return connection.GetConnectionProperty(name); }
+		public string wn(string name) { return wf(name); }
+		public string hJ(string name, int index) { return index == 0 ? wf(name) : null; }
+		public int iZ(string name) { return wf(name) == null ? 0 : 1; }
+		public string[] iZ() { return connection.ListConnectionPropertyNames().ToArray(); }
+		public void hQ(string name, string value) { connection.SetConnectionProperty(name, value); }
+		public void mQ(string name, string value, int index) { hQ(name, value); }
+		public void wK(string name) { hQ(name, null); }
+		public bool wn() { return false; }
+		public void Set(string name, string value) { hQ(name, value); }
+		public string GetValue(string name) { return wf(name); }
+		public string Get(string name) { return wf(name); }
+		public int GetValueCount(string name) { return iZ(name); }
+
+		public Hashtable wt()
+		{
+			Hashtable table = new Hashtable(StringComparer.OrdinalIgnoreCase);
+			foreach (string name in iZ())
+			{
+				table[name] = wf(name);
+			}
+			return table;
+		}
+
+		public string[] GetNamesLike(string pattern)
+		{
+			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("\\*", ".*") + "$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+			return Array.FindAll(iZ(), n => like.IsMatch(n));
+		}
+	}
+
+	/// <summary>An object kept in a connection's session cache that holds cached data of its own (ClearCaches drops it).</summary>
+	internal interface oH
+	{
+		void ClearCaches();
+	}
+
+	/// <summary>Objects a connection keeps between requests by key (the account token resolvers by access token).</summary>
+	internal sealed class SessionCache
+	{
+		private readonly Dictionary<string, object> items = new Dictionary<string, object>();
+
+		public object Get(string key)
+		{
+			object value;
+			lock (items)
+			{
+				return key != null && items.TryGetValue(key, out value) ? value : null;
+			}
+		}
+
+		public void Put(string key, object value)
+		{
+			lock (items)
+			{
+				items[key] = value;
+			}
+		}
+	}
+
+	internal partial class ConnectionSession
+	{
+		private readonly SessionCache sessionCache = new SessionCache();
+
+		public SessionCache GetSessionCache()
+		{
+			return sessionCache;
+		}
+	}
+
+	internal static partial class Strings
+	{
+		/// <summary>The message of an exception.</summary>
+		public static string GetMessage(Exception e)
+		{
+			return LT(e);
+		}
+
+		/// <summary>Text from the bytes of the embedded client key: hidden data, not decoded here.</summary>
+		public static string GetString(byte[] value)
+		{
+			throw new NotSupportedException("The embedded client credentials are not decoded by this build; set OAuthClientId and OAuthClientSecret or OAuthAccessToken.");
+		}
+	}
+}
