@@ -252,6 +252,8 @@ namespace ceo190K {
 		public bA(string code, string message) : base(message) {
 			Code = code;
 		}
+		/// <summary>The message.</summary>
+		public string r() { return Message; }
 	}
 
 	/// <summary>An operation failure wrapping the error that caused it.</summary>

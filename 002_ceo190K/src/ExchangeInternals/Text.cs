@@ -110,6 +110,20 @@ namespace ceo190K {
 		public static string mb(string format, params object[] args) {
 			return string.Format(CultureInfo.InvariantCulture, format, args);
 		}
+		/// <summary>Text escaped for a JSON string: quote, backslash and control characters.</summary>
+		public static string fv(string value) {
+			StringBuilder escaped = new StringBuilder();
+			foreach (char c in value ?? "") {
+				if (c == '"' || c == '\\') {
+					escaped.Append('\\').Append(c);
+				} else if (c < 0x20) {
+					escaped.Append("\\u").Append(((int)c).ToString("x4"));
+				} else {
+					escaped.Append(c);
+				}
+			}
+			return escaped.ToString();
+		}
 		/// <summary>Splits on one char; with trim set each part is trimmed and empty parts are dropped.</summary>
 		public static string[] OE(string value, bool trim, char separator) {
 			return OR(value, trim, separator.ToString());

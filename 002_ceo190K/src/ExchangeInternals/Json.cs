@@ -1,0 +1,78 @@
+using System;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>
+	/// A node of the JSON document the path writer Vt builds: a name, a value and a kind (w a string,
+	/// F a literal written as given, akk an object, Q an array), with its child nodes in order. K
+	/// writes the node: objects as {"name": value, ...}, arrays as [value, ...] (the names of an
+	/// array's entries are left out), strings quoted and escaped, literals as they are.
+	/// </summary>
+	internal class VC {
+		public static readonly int w = 1;
+		public static readonly int F = 2;
+		public static readonly int akk = 3;
+		public static readonly int Q = 4;
+
+		private string name;
+		private string value;
+		private int kind;
+		private IOH children = new IOH();
+
+		public VC(string name, string value) : this(name, value, w) { }
+
+		public VC(string name, string value, int kind) {
+			this.name = name;
+			this.value = value;
+			this.kind = kind;
+		}
+
+		public VC(string name, int kind, IOH children) : this(name, "", kind) {
+			this.children = children;
+		}
+
+		public string T() { return name; }
+		public void L(string newName) { name = newName; }
+		public string G() { return value; }
+		public void G(string newValue) { value = newValue; }
+		public int m() { return kind; }
+		public void f(int newKind) { kind = newKind; }
+		public IOH E() { return children; }
+		public VC Y(int index) { return (VC)children.B(index); }
+		public void D(VC child) { children.Add(child); }
+		public void r() { children = new IOH(); }
+
+		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
+		public void K(string indent, ItP builder, bool pretty) {
+			bool container = kind == akk || kind == Q || children.u() > 0;
+			if (!container) {
+				if (value == null) {
+					builder.lq("null");
+				} else if (kind == F) {
+					builder.lq(value);
+				} else {
+					builder.lq("\"").lq(AL.fv(value)).lq("\"");
+				}
+				return;
+			}
+			bool array = kind == Q;
+			string inner = indent + "  ";
+			builder.lq(array ? "[" : "{");
+			for (int i = 0; i < children.u(); i++) {
+				VC child = Y(i);
+				builder.lq(i > 0 ? "," : "");
+				if (pretty) {
+					builder.lq("\n").lq(inner);
+				}
+				if (!array) {
+					builder.lq("\"").lq(AL.fv(child.T())).lq("\":").lq(pretty ? " " : "");
+				}
+				child.K(inner, builder, pretty);
+			}
+			if (pretty && children.u() > 0) {
+				builder.lq("\n").lq(indent);
+			}
+			builder.lq(array ? "]" : "}");
+		}
+	}
+}
