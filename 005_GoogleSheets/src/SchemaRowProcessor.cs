@@ -130,6 +130,8 @@ namespace GoogleSheets
 				// The key column always gets ordinal 1, whatever ordinal was passed in.
 				ordinal = 1;
 				context.ar("IsKey", "true");
+				// The key is the row (or column) number: a filter on it narrows the range an UPDATE or DELETE writes.
+				context.ar("other:filterable", "true");
 			}
 			else
 			{

@@ -31,7 +31,7 @@ namespace GoogleSheets {
 					if (ErrorContext.YP(column, "Id")) continue;
 					string value = row.Hr(column);
 					if (value == null) continue;
-					batch.h("/json/values[" + index + "][" + this.GetColumnOrdinal(column) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
+					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
 				}
 				index++;
 			}
@@ -81,10 +81,10 @@ namespace GoogleSheets {
 			BatchBuilder batch = new BatchBuilder();
 			for (int i = 0; i < places.Length; i++) {
 				string path = "/json/requests[" + i + "]/deleteDimension/range/";
-				batch.h(path + "sheetId", GetSheetId(), CategoryCatalog<CategoryKind>.y);
+				batch.h(path + "sheetId", GetSheetId(), CategoryCatalog<CategoryKind>.a);
 				batch.h(path + "dimension", dimension, CategoryCatalog<CategoryKind>.G);
-				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.y);
-				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.y);
+				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.a);
+				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.a);
 			}
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "?key=" + dbf.Hr("APIKey"));
 			dbf.YT("postdata", batch.ToString());
@@ -109,6 +109,8 @@ namespace GoogleSheets {
 			step.L(new SchemaRowProcessor());
 			this.L = step;
 			dbf.YT("TableName", M);
+			// The schema step knows the key by the name the row writers give the first column.
+			if (ErrorContext.fY(dbf.Hr("PrimaryKey"))) dbf.YT("PrimaryKey", ErrorContext.YI(dbf.Hr("primaryKeyIdentifier"), "id"));
 			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(dbf);
 			N = "/json/values";
 		}

@@ -1,0 +1,85 @@
+using System;
+using System.Data;
+using System.Linq;
+using EvdeFen.Sql;
+using GoogleSheets;
+using Xunit;
+
+namespace GoogleSheets.Tests {
+	/// <summary>
+	/// INSERT, UPDATE and DELETE on a sheet through the engine statement over the connection's
+	/// data-access chain (as the public command runs them behind its licence check), against the
+	/// local service reached as the proxy: each becomes the write request the operation builds.
+	/// </summary>
+	public class WriteTests {
+		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+		private const string Spreadsheet =
+			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
+			"{\"properties\":{\"sheetId\":7,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
+		private const string Values =
+			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"],[\"Ann\",\"27\"]]}";
+
+		private static string Respond(string target) {
+			if (target.StartsWith("/v4/spreadsheets/" + Id + "?")) return Spreadsheet;
+			if (target.StartsWith("/v4/spreadsheets/" + Id + "/values/") && target.Contains(":append"))
+				return "{\"spreadsheetId\":\"" + Id + "\",\"updates\":{\"updatedRange\":\"Sheet1!A4:B4\",\"updatedRows\":1}}";
+			if (target.StartsWith("/v4/spreadsheets/" + Id + "/values/")) return Values;
+			if (target.StartsWith("/v4/spreadsheets/" + Id + "/values:batchUpdate")) return "{\"spreadsheetId\":\"" + Id + "\",\"totalUpdatedCells\":1,\"responses\":[{\"updatedRange\":\"Sheet1!B2\"}]}";
+			if (target.StartsWith("/v4/spreadsheets/" + Id + ":batchUpdate")) return "{\"spreadsheetId\":\"" + Id + "\",\"replies\":[{}]}";
+			return null;
+		}
+
+		private static int Run(LocalSheetsServer server, string sql) {
+			DataConnectionCore connection = new DataConnectionCore("net48");
+			System.Collections.Hashtable settings = new System.Collections.Hashtable();
+			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+			settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = Id;
+			settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+			settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+			settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+			connection.SetConnectionPropertyProvider(settings);
+			Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+			Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
+			IResultSet result = statement.ExecuteResultSet(new QueryParameterCollection());
+			return result.GetRowsAffected();
+		}
+
+		private static string Posted(LocalSheetsServer server, string prefix) {
+			int i = server.Requests.FindIndex(r => r.StartsWith(prefix));
+			Assert.True(i >= 0, "no request " + prefix + " among " + string.Join(", ", server.Requests));
+			return server.Bodies[i];
+		}
+
+		[Fact]
+		public void InsertAppendsTheRowInTheColumnsPlaces() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Run(server, "INSERT INTO [Budget_Sheet1] (Age, Name) VALUES ('40', 'Cy')");
+				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values/");
+				Assert.Contains(":append", server.Requests.First(r => r.StartsWith("POST")));
+				Assert.Contains("\"values\":[[\"Cy\",\"40\"]]", body.Replace(" ", ""));
+			}
+		}
+
+		[Fact]
+		public void UpdateWritesEachValueToItsCell() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Run(server, "UPDATE [Budget_Sheet1] SET Age = '32' WHERE Id = 2");
+				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values:batchUpdate").Replace(" ", "");
+				Assert.Contains("\"range\":\"'Sheet1'!B2\"", body);
+				Assert.Contains("\"values\":[[\"32\"]]", body);
+			}
+		}
+
+		[Fact]
+		public void DeleteRemovesTheRowOfTheId() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Run(server, "DELETE FROM [Budget_Sheet1] WHERE Id = 3");
+				string body = Posted(server, "POST /v4/spreadsheets/" + Id + ":batchUpdate").Replace(" ", "");
+				Assert.Contains("\"deleteDimension\"", body);
+				Assert.Contains("\"sheetId\":7", body);
+				Assert.Contains("\"startIndex\":2", body);
+				Assert.Contains("\"endIndex\":3", body);
+			}
+		}
+	}
+}
