@@ -18,6 +18,8 @@ namespace RssDataProvider
         private string tableName;
         private bool schemaWritten;
         private IDataAccess dataAccess;
+        private static int lastConnectionId;
+        private readonly string connectionId = System.Threading.Interlocked.Increment(ref lastConnectionId).ToString(System.Globalization.CultureInfo.InvariantCulture);
 
         public FeedConnection(RSSConnectionStringBuilder builder)
         {
@@ -50,7 +52,12 @@ namespace RssDataProvider
 
         public void SetConnectionProperty(string name, string value) => settings.Push(name, value);
 
-        public ODataProvider.ValueList<string> ListConnectionPropertyNames() => new ODataProvider.ValueList<string>(settings.GetNames());
+        ODataProvider.ValueList<string> IDataConnection.ListConnectionPropertyNames() => new ODataProvider.ValueList<string>(settings.GetNames());
+
+        public ItemList<string> ListConnectionPropertyNames() => new ItemList<string>(settings.GetNames());
+
+        /// <summary>The id of this connection, among the connections of the process.</summary>
+        public string GetConnectionId() => connectionId;
 
         /// <summary>Runs the procedure registered under the name with the connection's settings; gives the rows it pushes.</summary>
         public ItemList<ConfigReader> Run(string name, ConfigReader inputs)
@@ -132,9 +139,10 @@ namespace RssDataProvider
             return new TableInfo[] { new TableInfo(GetCatalogName(), GetSchemaName(), name, "VIEW", null, "The items of the feed.", false, null) };
         }
 
-        /// <summary>The columns of the feed table.</summary>
+        /// <summary>The columns of the feed table, or of a metadata table (sys_...).</summary>
         public ColumnInfo[] GetColumns(string catalog, string schema, string table)
         {
+            if (table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) return new MetadataDataAccess(this).GetColumns(catalog, schema, table);
             string name = GetTableName();
             if (name == null || !Matches(catalog, GetCatalogName()) || !Matches(schema, GetSchemaName()) || !Matches(table, name)) return new ColumnInfo[0];
             return FeedResultSet.Describe(FeedColumn.Of(GetColumns()), this, name);
@@ -155,5 +163,66 @@ namespace RssDataProvider
         public IFunctionResolver GetFunctionResolver(SqlStatement statement) => null;
 
         public ILogger GetLogger() => null;
+
+        public DbOption GetDbOptions() => GetDbOption();
+
+        /// <summary>The feed's columns are typed by the feed's own type names: no extension.</summary>
+        public IDataTypeExtension GetDataTypeExtension() => null;
+
+        public bool GetConfigAsBoolean(DbOptions option, bool defaultValue) => ProviderRegistry.OptionBuilder.GetConfigAsBoolean(option, defaultValue);
+
+        /// <summary>A setting of the connection read as a flag (absent: false).</summary>
+        public bool GetConfigAsBoolean(string name) => GetConfigAsBoolean(name, false);
+
+        public bool GetConfigAsBoolean(string name, bool defaultValue) => StringUtil2.ToBoolean(settings.Get(name), defaultValue);
+
+        public string GetConfigAsString(DbOptions option) => ProviderRegistry.OptionBuilder.GetConfigAsString(option);
+
+        public string GetConfigAsString(DbOptions option, string defaultValue) => ProviderRegistry.OptionBuilder.GetConfigAsString(option, defaultValue);
+
+        public object GetConfigAsObject(DbOptions option) => ProviderRegistry.OptionBuilder.GetConfigAsObject(option);
+
+        public CatalogInfo[] GetCatalogs() => new CatalogInfo[] { new CatalogInfo(GetCatalogName(), null) };
+
+        public SchemaInfo[] GetSchemas(string catalog) => Matches(catalog, GetCatalogName()) ? new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) } : new SchemaInfo[0];
+
+        /// <summary>The tables and views of the given types (all for none): the feed is a view.</summary>
+        public TableResultSet ListTables(string catalog, string schema, string table, string[] types, TableSelectOptions options)
+        {
+            bool views = types == null || Array.Exists(types, t => StringUtil2.EqualsIgnoreCase(t, "VIEW"));
+            return new TableResultSet(views ? GetViews(catalog, schema, table) : new TableInfo[0]);
+        }
+
+        public TableResultSet ListTablesExt(string catalog, string schema, string table, string[] types, TableSelectOptions options) => ListTables(catalog, schema, table, types, options);
+
+        public TableResultSet ListTables(string catalog, string schema, string table, bool expand) => new TableResultSet(GetViews(catalog, schema, table));
+
+        public TableResultSet ListViews(string catalog, string schema, string view) => new TableResultSet(GetViews(catalog, schema, view));
+
+        public ColumnInfo[] GetColumns(string catalog, string schema, string table, SelectOptions options) => GetColumns(catalog, schema, table);
+
+        public IRowReader GetColumnRecordSet(string catalog, string schema, string table) => new IRowReader(GetColumns(catalog, schema, table));
+
+        /// <summary>The feed has no indexes, foreign keys or procedures.</summary>
+        public IndexResultSet ListIndexes(string catalog, string schema, string table) => new IndexResultSet(null);
+
+        public ForeignKeyInfo[] GetForeignKeys(string catalog, string schema, string table, int kind) => new ForeignKeyInfo[0];
+
+        public ProcResultSet ListProcedures(string catalog, string schema, string procedure, bool expand) => new ProcResultSet(GetProcedures(catalog, schema, procedure));
+
+        public SpParameterResultSet GetSpParameters(string catalog, string schema, string procedure) => new SpParameterResultSet(GetProcedureParameters(catalog, schema, procedure));
+
+        /// <summary>The feed is read-only: no statement ever wrote rows.</summary>
+        public LastIdentityInfo GetLastIdentityInfo() => null;
+
+        public InternalQueryRunner GetQueryRunner() => new InternalQueryRunner(this);
+
+        /// <summary>Writes an error the metadata passes over to the Logfile, when the Verbosity reaches its level.</summary>
+        public void ShowException(string message, int level)
+        {
+            string file = settings.Get("Logfile");
+            if (StringUtil2.IsNullOrEmpty(file) || StringUtil2.ToInt(settings.Get("Verbosity"), 1) < level) return;
+            System.IO.File.AppendAllText(file, DateTime.Now.ToString("s", System.Globalization.CultureInfo.InvariantCulture) + " " + message + Environment.NewLine);
+        }
     }
 }

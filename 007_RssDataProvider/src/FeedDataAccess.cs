@@ -37,6 +37,10 @@ namespace RssDataProvider
         public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+            if (IsMetadataQuery(select))
+            {
+                return new MetadataDataAccess(connection).ExecuteQuery(sqlQuery, parameters, behavior);
+            }
             if (select == null)
             {
                 throw new NotSupportedException("The feed is read-only: only SELECT statements are supported.");
@@ -59,6 +63,9 @@ namespace RssDataProvider
         }
 
         internal static bool IsEmpty<T>(SqlCollection<T> items) => items == null || items.Size() == 0;
+
+        /// <summary>A query of a metadata table (sys_tables, sys_tablecolumns ...), which the metadata tables answer whole.</summary>
+        internal static bool IsMetadataQuery(SqlQueryStatement select) => select != null && select.GetTableName() != null && select.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase);
     }
 
     /// <summary>The caching layer with no cache: every call goes on to the layer below.</summary>
@@ -77,16 +84,17 @@ namespace RssDataProvider
     /// The in-memory layer of SupportEnhancedSQL: a SELECT of the feed table with a WHERE, an
     /// ORDER BY or an OFFSET reads all the table's rows from the layer below, keeps those its WHERE
     /// holds for (parameters bound by name), sorts them, skips the OFFSET, keeps the LIMIT and
-    /// gives the statement's columns. Other statements go on to the layer below.
+    /// gives the statement's columns. Other statements, and those of the metadata tables, go on to
+    /// the layer below.
     /// </summary>
-    internal class TableMapper : ProxyIDataAccess
+    internal class TableMapper : ProxyIDataAccess, RxOpenSqlStatement
     {
         public TableMapper(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
         public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
-            if (select == null || select.IsJoinQuery() || select.IsDistinct() || !MapCachingProperties.IsEmpty(select.GetGroupBy())
+            if (select == null || MapCachingProperties.IsMetadataQuery(select) || select.IsJoinQuery() || select.IsDistinct() || !MapCachingProperties.IsEmpty(select.GetGroupBy())
                 || (select.GetCriteria() == null && MapCachingProperties.IsEmpty(select.GetOrderBy()) && select.GetOffset() <= 0))
             {
                 return base.ExecuteQuery(sqlQuery, parameters, behavior);

@@ -179,6 +179,34 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void MetadataTablesListTheFeedItsColumnsAndTheConnectionsSettings()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss") + ";RTK=SECRET-KEY"))
+            {
+                DataTable views = new DataTable();
+                new RSSDataAdapter("SELECT TableName, TableType FROM sys_views WHERE TableName LIKE 'Local%'", connection).Fill(views);
+                Assert.Equal("Local_News_Today", Assert.Single(views.Rows.Cast<DataRow>())["TableName"]);
+                Assert.Equal("VIEW", views.Rows[0]["TableType"]);
+                DataTable none = new DataTable();
+                new RSSDataAdapter("SELECT * FROM sys_tables WHERE TableType = 'TABLE'", connection).Fill(none);
+                Assert.Empty(none.Rows);
+
+                RSSCommand columns = new RSSCommand("SELECT ColumnName, DataTypeName FROM sys_viewcolumns WHERE TableName = @t AND ColumnName LIKE '%URL'", connection);
+                columns.Parameters.Add(new RSSParameter("@t", "Local_News_Today"));
+                DataTable data = new DataTable();
+                new RSSDataAdapter(columns).Fill(data);
+                Assert.Contains("EnclosureUrl", data.Rows.Cast<DataRow>().Select(r => (string)r["ColumnName"]));
+                Assert.All(data.Rows.Cast<DataRow>(), r => Assert.EndsWith("URL", (string)r["ColumnName"], StringComparison.OrdinalIgnoreCase));
+
+                DataTable props = new DataTable();
+                new RSSDataAdapter("SELECT Name, Value FROM sys_connection_props", connection).Fill(props);
+                Assert.Equal(server.Url("/news.rss"), props.Select("Name = 'URI'").Single()["Value"]);
+                Assert.Equal(DBNull.Value, props.Select("Name = 'RTK'").Single()["Value"]);
+            }
+        }
+
+        [Fact]
         public void FeedThatIsNotFoundFailsTheSchemaRead()
         {
             using (LocalFeedServer server = new LocalFeedServer())

@@ -21,6 +21,8 @@ internal class ItemList<T> : List<T>
     public void Set(int i, T item) => this[i] = item;
     /// <summary>The items as an array (of the element type given).</summary>
     public T[] u(Type elementType) => ToArray();
+    public T[] ToArray(Type elementType) => ToArray();
+    public int GetCount() => Count;
     public void o(int i) => RemoveAt(i);
     public void G(int i) => RemoveAt(i);
     public void s(T item, int i) => Insert(i, item);

@@ -143,6 +143,8 @@ namespace RssDataProvider
     /// <summary>A row of named values, under the second name the files use for it.</summary>
     internal interface IConnectionSettings2
     {
+        string Get(string name);
+        void Add(string name, string value);
     }
 
     /// <summary>

@@ -63,6 +63,52 @@ namespace RssDataProvider
         public static string XA(double d) => d.ToString("R", CultureInfo.InvariantCulture);
         /// <summary>The message of an exception (its type when it has none).</summary>
         public static string Ag(Exception e) => IsNullOrEmpty(e.Message) ? e.GetType().Name : e.Message;
+        public static string GetMessage(Exception e) => Ag(e);
+        public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
+        public static string CheckNull(string s) => s ?? "";
+        /// <summary>The place of a name in a list, ignoring case, or -1.</summary>
+        public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
+        public static string[] ConvertToStringArray(string s, char separator) => s == null ? new string[0] : s.Split(separator);
+
+        /// <summary>
+        /// Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); the pattern
+        /// without its escapes is written into text (when given), which is emptied first.
+        /// </summary>
+        public static bool HasWildcards(string pattern, JsonBuilder text)
+        {
+            if (text != null) text.SetLength(0);
+            if (pattern == null) return false;
+            bool wildcards = false;
+            for (int i = 0; i < pattern.Length; i++)
+            {
+                char c = pattern[i];
+                if (c == '\\' && i + 1 < pattern.Length)
+                {
+                    c = pattern[++i];
+                }
+                else if (c == '%' || c == '_')
+                {
+                    wildcards = true;
+                }
+                if (text != null) text.Append(c);
+            }
+            return wildcards;
+        }
+
+        /// <summary>A LIKE pattern as the regular expression TextComparer.Like matches ('%' any run, '_' one character, '\\' escapes).</summary>
+        public static string ReplaceLikePatternToStandardPattern(string pattern)
+        {
+            StringBuilder regex = new StringBuilder("^");
+            for (int i = 0; i < pattern.Length; i++)
+            {
+                char c = pattern[i];
+                if (c == '\\' && i + 1 < pattern.Length) regex.Append(Regex.Escape(pattern[++i].ToString()));
+                else if (c == '%') regex.Append(".*");
+                else if (c == '_') regex.Append('.');
+                else regex.Append(Regex.Escape(c.ToString()));
+            }
+            return regex.Append('$').ToString();
+        }
 
         // --- comparing ---
         public static bool EqualsIgnoreCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
@@ -214,6 +260,9 @@ namespace RssDataProvider
     /// <summary>SQL LIKE matching: '%' any run, '_' one character, case ignored.</summary>
     internal static class TextComparer
     {
+        /// <summary>Whether a value matches a pattern that ReplaceLikePatternToStandardPattern made.</summary>
+        public static bool Like(string value, string regex) => Regex.IsMatch(value, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
+
         public static bool u(string value, string pattern)
         {
             string regex = "^" + Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$";

@@ -15,6 +15,8 @@ namespace RssDataProvider
 
         public FtpException(string code, string message) : base(code, message) { this.code = code; }
 
+        public FtpException(string code, string message, Exception inner) : base(code, message, inner) { this.code = code; }
+
         public string V() => code;
     }
 
@@ -257,6 +259,12 @@ namespace RssDataProvider
         {
             string text = messages is OAuthMessages ? ((OAuthMessages)messages).Localize(Language, message) : message;
             return args == null || args.Length == 0 ? text : string.Format(text, args);
+        }
+
+        /// <summary>The error of a query that cannot run (an HTTP-like status code and a message).</summary>
+        public static CacheException GetInvalidQuery(int code, string message)
+        {
+            return new CacheException(code.ToString(CultureInfo.InvariantCulture), message);
         }
 
         /// <summary>The exception for a code and message.</summary>

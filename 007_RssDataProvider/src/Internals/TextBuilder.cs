@@ -19,6 +19,8 @@ namespace RssDataProvider
         public TextBuilder Jd(int index, string s) { sb.Insert(index, s); return this; }
         public int s() => sb.Length;
         public int Length() => sb.Length;
+        public int GetLength() => sb.Length;
+        public void SetLength(int length) { sb.Length = length; }
         public void w(int length) { sb.Length = length; }
         public void Clear() { sb.Length = 0; }
         public override string ToString() => sb.ToString();

@@ -41,7 +41,7 @@ namespace RssDataProvider
         public int yg() => value.Minute;
         public int yD() => value.Second;
 
-        private static string ToNetFormat(string pattern)
+        internal static string ToNetFormat(string pattern)
         {
             StringBuilder sb = new StringBuilder();
             for (int i = 0; i < pattern.Length; i++)

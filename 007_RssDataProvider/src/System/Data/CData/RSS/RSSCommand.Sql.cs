@@ -36,7 +36,18 @@ namespace System.Data.CData.RSS
             }
             QueryParameterCollection values = new QueryParameterCollection();
             foreach (DbParameter p in parameters) values.Add(new QueryParameter(p.ParameterName, p.Value));
-            return (FeedResultSet)feed.GetDbAccess().ExecuteQuery(new SQLQuery(query, (int)commandType), values, (int)behavior);
+            // The query is kept among the connection's queries (sys_querystats) while it runs.
+            SQLStats stats = QueryCache.Start(feed.GetConnectionId(), commandText);
+            try
+            {
+                FeedResultSet result = (FeedResultSet)feed.GetDbAccess().ExecuteQuery(new SQLQuery(query, (int)commandType), values, (int)behavior);
+                stats.rows = result.Rows.Count;
+                return result;
+            }
+            finally
+            {
+                stats.isRunning = false;
+            }
         }
     }
 }
