@@ -3867,7 +3867,7 @@ namespace SshTransport
 		/// </summary>
 		private void LogPacket(SshPacket packet, bool outgoing)
 		{
-			TextBuilder line, ascii;
+			TextBuffer line, ascii;
 			int start;
 			byte[] data;
 			int length, paddedLength;
@@ -3878,8 +3878,8 @@ namespace SshTransport
 				return;
 			}
 
-			line = new TextBuilder();
-			ascii = new TextBuilder();
+			line = new TextBuffer();
+			ascii = new TextBuffer();
 			line.BC("[SSH] ");
 			line.BC(outgoing ? "Outgoing" : "Incoming");
 			line.BC(" packet type ");
@@ -4081,7 +4081,7 @@ namespace SshTransport
 		/// </summary>
 		private string FormatHex(byte[] data, int offset, int count)
 		{
-			TextBuilder text = new TextBuilder();
+			TextBuffer text = new TextBuffer();
 			int index = offset;
 			int end = Math.Min(data.Length, offset + count);
 			while (index < end)

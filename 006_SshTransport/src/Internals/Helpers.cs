@@ -109,7 +109,7 @@ namespace SshTransport
 		public static long U() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
-	internal static class CryptoUtil
+	internal static partial class CryptoUtil
 	{
 		/// <summary>Random bytes from the framework's generator.</summary>
 		public static byte[] ME(int count)

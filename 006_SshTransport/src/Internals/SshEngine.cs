@@ -10,61 +10,114 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The SSH client under SshChannel: holds the SSH host (l), port (i), user (z), password (K),
-	/// client certificate (P) and timeout (Mw), and opens direct-tcpip channels (i(host, port, ...)).
-	/// The SSH session itself (SshClientSession over SshTransportBase) is not in this build yet,
-	/// so connecting reports that the tunnel is not available.
+	/// The SSH client under SshChannel, over the SSH session (SshClientSession): holds the SSH host
+	/// (l), port (i), user (z), password (K), client key (P), timeout (Mw) and the firewall of the
+	/// SSH connection (X host, n port, c type, E user, D password); connects (w(true)), opens
+	/// direct-tcpip channels (i(host, port, ...)), sends on them (O, E) and closes them (Mc). It
+	/// takes the session's events and hands them to SshChannel.
 	/// </summary>
-	internal sealed class SshEngine : IDisposable
+	internal sealed class SshEngine : IDisposable, ISshEventSink, ISshAuthListener
 	{
-		private readonly SshChannelBase owner;
+		private readonly SshChannel owner;
+		private readonly SshClientSession session;
 		private string sshHost;
 		private int sshPort = 22;
-		private string sshUser;
-		private string sshPassword;
 		private int timeout = 30;
-		private bool connected;
+		private string firewallHost;
+		private int firewallPort;
+		private int firewallType;
+		private string firewallUser;
+		private string firewallPassword;
 
-		public SshEngine(SshChannelBase owner) { this.owner = owner; }
+		public SshEngine(SshChannelBase owner)
+		{
+			this.owner = owner as SshChannel;
+			session = new SshClientSession(this, null);
+		}
 
 		public void l(string value) { sshHost = value; }
 		public void i(int value) { sshPort = value; }
-		public void z(string value) { sshUser = value; }
-		public void K(string value) { sshPassword = value; }
-		public void P(int storeType, string store, string password, string subject) { }
+		public void z(string value) { session.SetUserName(value); }
+		public void K(string value) { session.SetPassword(value); }
+
+		/// <summary>The client key: store type, store (a file or the key itself), password, subject.</summary>
+		public void P(int storeType, string store, string password, string subject)
+		{
+			session.SetCertificate(new HostKey(storeType, SecurityHelpers.mB(store), password, subject));
+		}
+
 		public void Mw(int value) { timeout = value; }
 		public int n() { return timeout; }
-		public void n(int value) { }
-		public void X(string value) { }
-		public void E(string value) { }
-		public void D(string value) { }
-		public void c(int value) { }
-		public string MX(string option) { return ""; }
-		public bool m() { return connected; }
+		public void n(int value) { firewallPort = value; }
+		public void X(string value) { firewallHost = value; }
+		public void E(string value) { firewallUser = value; }
+		public void D(string value) { firewallPassword = value; }
+		public void c(int value) { firewallType = value; }
+
+		/// <summary>Reads a "Name" or sets a "Name=Value" setting of the session.</summary>
+		public string MX(string option) { return session.ReadOption(new ConnectionOption(option)); }
+
+		public bool m() { return session.to(); }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
 		public void w(bool connect)
 		{
 			if (connect)
 			{
-				throw new SerializationException("SSH", "The SSH tunnel to " + sshHost + ":" + sshPort + " is not available in this build.");
+				session.SetRemoteHost(sshHost);
+				session.OD(sshPort);
+				session.Is(timeout);
+				session.SetFirewall(firewallType, firewallHost, firewallPort, firewallUser, firewallPassword);
 			}
-			connected = false;
+			session.SetConnected(connect);
 		}
 
+		/// <summary>Opens a direct-tcpip channel to host:port and gives its id.</summary>
 		public string i(string host, int port, string originHost, int originPort)
 		{
-			throw new SerializationException("SSH", "The SSH tunnel to " + sshHost + ":" + sshPort + " is not available in this build.");
+			return session.ExecuteAndGetOutput(host, port, originHost, originPort);
 		}
 
-		public void O(string channel, byte[] data) { E(channel, data, 0, data.Length); }
-		public void E(string channel, byte[] data, int offset, int length)
+		public void O(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
+		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.K(data, offset, length)); }
+
+		/// <summary>Closes a channel.</summary>
+		public void Mc(string channel)
 		{
-			throw new SerializationException("SSH", "The SSH channel is not open.");
+			if (session.to()) session.CloseChannelById(channel);
 		}
-		public void Mc(string channel) { }
-		public void i() { }
-		public void K() { }
-		public void Dispose() { connected = false; }
+
+		/// <summary>Lets pending events run; the session's receiving thread hands data on by itself.</summary>
+		public void i() { System.Threading.Thread.Sleep(0); }
+		public void K() { i(); }
+
+		public void Dispose()
+		{
+			if (session.to()) session.SetConnected(false);
+		}
+
+		// session events, handed to the channel adapter
+
+		void ISshEventSink.uk(int code, string description) { if (owner != null) owner.OnDisconnected(code, description); }
+		void ISshEventSink.vg(string message, int level, string data) { if (owner != null) owner.OnStatus(message); }
+		void ISshEventSink.ut(int code, string description) { }
+		void ISshEventSink.uB(int code, string message) { if (owner != null) owner.OnError(code, message); }
+		void ISshEventSink.ag(string channelId) { if (owner != null) owner.OnChannelOpened(channelId); }
+		void ISshEventSink.aW(string channelId) { if (owner != null) owner.OnChannelClosed(channelId); }
+		void ISshEventSink.ax(string channelId) { if (owner != null) owner.OnChannelEof(channelId); }
+		void ISshEventSink.ua(string channelId, byte[] data) { if (owner != null) owner.OnChannelData(channelId, data); }
+		void ISshEventSink.Ys(string channelId, string requestType, byte[] data, bool[] handled) { }
+		void ISshEventSink.vM(string channelId, string requestType, byte[] data) { }
+		void ISshEventSink.aM(string channelId) { }
+		void ISshEventSink.Yv(string channelType, string originator, byte[] data, bool[] accept) { accept[0] = false; }
+
+		void ISshAuthListener.aN(string[] methods) { if (owner != null) owner.OnAuthMethods(methods); }
+		void ISshAuthListener.ae(string message) { if (owner != null) owner.OnStatus(message); }
+		void ISshAuthListener.QR(string name, string instruction, string prompt, string[] response, bool echo) { }
+
+		void ISshAuthListener.Q(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept)
+		{
+			if (owner != null) owner.ValidateHostKey(hostKey, fingerprint, keyAlgorithm, certSubject, certIssuer, status, accept);
+		}
 	}
 }

@@ -55,6 +55,10 @@ namespace SshTransport
 		public TextBuffer Ld(string value) { builder.Append(value); return this; }
 		public TextBuffer Ld(char value) { builder.Append(value); return this; }
 		public TextBuffer Ld(object value) { builder.Append(value); return this; }
+		public TextBuffer BC(string value) { builder.Append(value); return this; }
+		public TextBuffer BC(char value) { builder.Append(value); return this; }
+		public void S(int length) { builder.Length = length; }
+		public string r() { return builder.ToString(); }
 		public override string ToString() { return builder.ToString(); }
 	}
 
@@ -93,6 +97,21 @@ namespace SshTransport
 		}
 		public long D() { return length; }
 		public void V() { length = 0; }
+		public void G() { length = 0; }
+		public int P() { return length; }
+		public void j(byte[] data) { pg(data); }
+		public byte[] j() { return i(); }
+		public void O(byte[] data, int offset, int count) { Qx(data, offset, count); }
+		public byte[] w(int offset, int count) { byte[] result = new byte[count]; Array.Copy(buffer, offset, result, 0, count); return result; }
+
+		/// <summary>The content without count bytes from offset.</summary>
+		public ByteBuffer2 X(int offset, int count)
+		{
+			ByteBuffer2 rest = new ByteBuffer2();
+			rest.Qx(buffer, 0, offset);
+			rest.Qx(buffer, offset + count, length - offset - count);
+			return rest;
+		}
 	}
 
 	/// <summary>

@@ -1,0 +1,363 @@
+using System;
+using System.IO;
+using System.Net.Sockets;
+using System.Threading;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// The TCP connection under the SSH transport (SshTransportBase), over the part's socket client
+	/// (SocketEngine): connects to the remote host and port (n(true, true), tQ, tW, OD), sends
+	/// (q, T, f), and hands received bytes on: in line mode (c(true)) to the line reader OK, else,
+	/// while data is accepted (OU), to Jk. Waiting (Ln) and every state change go through the lock
+	/// dnx, which the receiving thread takes too.
+	/// </summary>
+	internal abstract class SshConnectionBase
+	{
+		protected internal readonly object dnx = new object();
+
+		/// <summary>Milliseconds in a second (idle times are kept in seconds).</summary>
+		protected internal int B = 1000;
+
+		private SocketEngine engine;
+		private string remoteHost = "";
+		private int remotePort;
+		private int timeout = 60;
+		private bool lineMode;
+		private bool acceptData = true;
+		private byte[] endOfLine = SshConstants.dnr;
+		private readonly MemoryStream held = new MemoryStream();
+		private Timer idleTimer;
+		private long idleStart;
+		private int firewallType;
+		private string firewallHost, firewallUser, firewallPassword;
+		private int firewallPort;
+		private bool tcpKeepAlive, linger;
+		private int inBufferSize;
+
+		public SshConnectionBase(object owner, Socket socket, object context)
+		{
+		}
+
+		public virtual void SetEventTargets(object target) { }
+		public virtual void ClearEventTargets() { }
+		public virtual void OnDebugMessage(string message, int level, string data, string extra) { }
+		public virtual void OnErrorMessage(int code, string message) { }
+		public virtual void OnClosed(int code, string description) { }
+		public virtual void OnDisconnectEvent(int code, string description) { }
+
+		/// <summary>Called when blocked output can be sent again (sends here never block).</summary>
+		public virtual void Ix() { }
+
+		/// <summary>Called with the received bytes while they are accepted and not read as lines.</summary>
+		public virtual void Jk(byte[] data, bool endOfData) { }
+
+		/// <summary>Called every second while connected (E starts the timer).</summary>
+		internal virtual void OnIdleTimeout(int elapsed) { }
+
+		/// <summary>Reads or sets a "Name=Value" configuration setting; none of its own.</summary>
+		protected internal virtual string ReadOption(IConnectionOptions option) { return ""; }
+
+		/// <summary>Back to the settings of a new connection.</summary>
+		public virtual void ResetSession()
+		{
+			n(false, false);
+			timeout = 60;
+			lineMode = false;
+			acceptData = true;
+			endOfLine = SshConstants.dnr;
+		}
+
+		/// <summary>Closes the connection.</summary>
+		internal virtual void Io() { n(false, false); }
+
+		// settings
+
+		public void SetRemoteHost(string value) { remoteHost = value ?? ""; }
+		public void OD(int value) { remotePort = value; }
+		public string tQ() { return remoteHost; }
+		public int tW() { return remotePort; }
+		public string z() { return remoteHost; }
+
+		/// <summary>The remote host's address once connected.</summary>
+		public string tr()
+		{
+			try { return System.Net.Dns.GetHostAddresses(remoteHost)[0].ToString(); }
+			catch (Exception) { return remoteHost; }
+		}
+
+		/// <summary>Timeout in seconds (0: none).</summary>
+		public void Is(int value) { timeout = value; }
+		public int T() { return timeout; }
+
+		public void X(bool value) { linger = value; }
+		public void OW(int value) { inBufferSize = value; }
+		public void OG(bool value) { tcpKeepAlive = value; }
+
+		/// <summary>Accepts received data (true) or holds it until accepted.</summary>
+		public void OU(bool value)
+		{
+			acceptData = value;
+			DeliverHeld();
+		}
+
+		/// <summary>Line mode: received bytes wait for OK instead of going to Jk.</summary>
+		public void c(bool value)
+		{
+			lock (dnx)
+			{
+				lineMode = value;
+				DeliverHeld();
+			}
+		}
+
+		/// <summary>Whether received bytes go to Jk (not in line mode, data accepted).</summary>
+		public bool m() { return !lineMode && acceptData; }
+
+		/// <summary>The line end that OS writes and OK reads up to.</summary>
+		public void OY(byte[] value) { endOfLine = value ?? SshConstants.k; }
+
+		/// <summary>Compares two texts ignoring case (0 when equal).</summary>
+		public int c(string a, string b) { return string.Compare(a, b, StringComparison.OrdinalIgnoreCase); }
+
+		/// <summary>Whether logged user-authentication requests have their password masked.</summary>
+		public bool D() { return true; }
+
+		/// <summary>Applies a "Name=Value" setting.</summary>
+		public string Om(string setting) { return ReadOption(new ConnectionOption(setting)); }
+
+		/// <summary>The firewall the connection goes through (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5).</summary>
+		public void SetFirewall(int type, string host, int port, string user, string password)
+		{
+			firewallType = type;
+			firewallHost = host;
+			firewallPort = port;
+			firewallUser = user;
+			firewallPassword = password;
+		}
+
+		// connection
+
+		public bool to() { return engine != null && engine.w(); }
+
+		/// <summary>Connects (true) or disconnects (false).</summary>
+		public void n(bool connect, bool wait)
+		{
+			if (!connect)
+			{
+				StopTimer();
+				SocketEngine open = engine;
+				if (open != null && open.w()) open.P(false);
+				return;
+			}
+			lock (dnx)
+			{
+				if (to()) return;
+				engine = new SocketEngine(new Listener(this));
+				engine.n(remoteHost);
+				engine.O(remotePort);
+				engine.S(timeout);
+				if (firewallType != 0 && !string.IsNullOrEmpty(firewallHost))
+				{
+					engine.j(firewallHost);
+					engine.i(firewallPort);
+					engine.U(firewallUser);
+					engine.c(firewallPassword);
+					engine.H(firewallType);
+				}
+				try
+				{
+					engine.P(true);
+				}
+				catch (Exception error)
+				{
+					throw new SshException(error, 1001, "Cannot connect to " + remoteHost + ":" + remotePort + ": " + error.Message);
+				}
+			}
+		}
+
+		public void OE(bool connect) { n(connect, true); }
+
+		/// <summary>Drops the bytes held from an earlier connection.</summary>
+		public void tm()
+		{
+			lock (dnx) { held.SetLength(0); }
+		}
+
+		/// <summary>Starts the idle timer (OnIdleTimeout every second).</summary>
+		public void E()
+		{
+			StopTimer();
+			idleStart = ByteUtil.G();
+			idleTimer = new Timer(state =>
+			{
+				lock (dnx)
+				{
+					if (!to()) return;
+					try { OnIdleTimeout((int)((ByteUtil.G() - idleStart) / 1000)); }
+					catch (Exception error) { OnErrorMessage(SshException.b(error), SshException.j(error)); }
+				}
+			}, null, 1000, 1000);
+		}
+
+		private void StopTimer()
+		{
+			Timer timer = idleTimer;
+			idleTimer = null;
+			if (timer != null) timer.Dispose();
+		}
+
+		/// <summary>Waits (the lock held) until received data or a state change wakes it, or the timeout ends.</summary>
+		protected internal void Ln()
+		{
+			int wait = timeout > 0 ? timeout * 1000 : Timeout.Infinite;
+			if (!Monitor.Wait(dnx, wait))
+			{
+				throw new SshException(301, "Timeout: no answer from the SSH server in " + timeout + " seconds.");
+			}
+		}
+
+		// sending
+
+		public void q(byte[] data, int offset, int count)
+		{
+			try
+			{
+				engine.k(data, offset, count);
+			}
+			catch (Exception error)
+			{
+				throw new SshException(error, 1000, "Cannot send: " + error.Message);
+			}
+		}
+
+		/// <summary>Sends without waiting for the peer (the socket write completes at once here).</summary>
+		public void T(byte[] data, int offset, int count, int flags) { q(data, offset, count); }
+
+		public void f(byte[] data, int flags) { q(data, 0, data.Length); }
+
+		/// <summary>Bytes of the last send that went out before it blocked (sends never block here).</summary>
+		public int ct() { return 0; }
+
+		/// <summary>Sends a text line.</summary>
+		public void OS(string line)
+		{
+			byte[] text = System.Text.Encoding.ASCII.GetBytes(line);
+			byte[] data = new byte[text.Length + endOfLine.Length];
+			Array.Copy(text, data, text.Length);
+			Array.Copy(endOfLine, 0, data, text.Length, endOfLine.Length);
+			q(data, 0, data.Length);
+		}
+
+		/// <summary>Reads a line (without its end) of at most max bytes, waiting for it.</summary>
+		public string OK(int max)
+		{
+			lock (dnx)
+			{
+				while (true)
+				{
+					byte[] data = held.ToArray();
+					int end = IndexOf(data, endOfLine);
+					if (end >= 0 || data.Length >= max)
+					{
+						int length = end >= 0 ? Math.Min(end, max) : max;
+						int skip = end >= 0 && end <= max ? end + endOfLine.Length : length;
+						held.SetLength(0);
+						held.Write(data, skip, data.Length - skip);
+						return System.Text.Encoding.ASCII.GetString(data, 0, length);
+					}
+					if (!to())
+					{
+						throw new SshException(1001, "The connection closed before a line was read.");
+					}
+					Ln();
+				}
+			}
+		}
+
+		private static int IndexOf(byte[] data, byte[] pattern)
+		{
+			if (pattern.Length == 0) return -1;
+			for (int index = 0; index + pattern.Length <= data.Length; index++)
+			{
+				int match = 0;
+				while (match < pattern.Length && data[index + match] == pattern[match]) match++;
+				if (match == pattern.Length) return index;
+			}
+			return -1;
+		}
+
+		// errors
+
+		/// <summary>Reports an error that leaves the connection open.</summary>
+		public void b(SshException error) { OnErrorMessage(error.G(), error.Message); }
+
+		public void Jx(int code, string message) { OnErrorMessage(code, message); }
+
+		/// <summary>Reports an error in the received data and closes the connection.</summary>
+		public void j(SshException error)
+		{
+			OnErrorMessage(error.G(), error.Message);
+			n(false, false);
+		}
+
+		// receiving
+
+		private void DeliverHeld()
+		{
+			lock (dnx)
+			{
+				if (!m() || held.Length == 0) return;
+				byte[] data = held.ToArray();
+				held.SetLength(0);
+				Jk(data, false);
+				Monitor.PulseAll(dnx);
+			}
+		}
+
+		private void Received(byte[] data)
+		{
+			lock (dnx)
+			{
+				if (m() && held.Length == 0)
+				{
+					Jk(data, false);
+				}
+				else
+				{
+					held.Write(data, 0, data.Length);
+					DeliverHeld();
+				}
+				Monitor.PulseAll(dnx);
+			}
+		}
+
+		private void Closed(int code, string description)
+		{
+			StopTimer();
+			lock (dnx)
+			{
+				OnDisconnectEvent(code, description);
+				OnClosed(code, description);
+				Monitor.PulseAll(dnx);
+			}
+		}
+
+		/// <summary>Takes the socket client's events to the connection.</summary>
+		private sealed class Listener : IConnectionListener
+		{
+			private readonly SshConnectionBase owner;
+
+			public Listener(SshConnectionBase owner) { this.owner = owner; }
+
+			public void OnConnected(int statusCode, string description) { }
+			public void OnServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { }
+			public void OnDataIn(byte[] data, bool end) { owner.Received(data); }
+			public void OnConnectionStatus(string connectionEvent, int statusCode, string description) { }
+			public void OnDisconnected(int statusCode, string description) { owner.Closed(statusCode, description); }
+			public void OnError(int errorCode, string description) { owner.OnErrorMessage(errorCode, description); }
+			public void OnReady() { }
+			public void OnSslStatus(string message) { }
+		}
+	}
+}

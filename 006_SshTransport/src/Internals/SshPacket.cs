@@ -1,0 +1,180 @@
+using System;
+using System.Text;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// An SSH message in the binary forms of RFC 4251: written at the end (JK uint32, JE/Jf byte,
+	/// Jn boolean, Yn/X text string, YE/j byte string, r/X raw bytes, Yf random bytes) and read from
+	/// a position (xi uint32, YS unsigned of n bytes, xT uint64, E boolean, xy/YK text string, xr
+	/// byte string, Yb raw bytes). Numbers are big-endian; a string is its uint32 length and bytes.
+	/// </summary>
+	internal class SshPacket
+	{
+		private byte[] data;
+		private int length;
+		private int position;
+
+		public SshPacket() { data = new byte[256]; }
+
+		public SshPacket(byte[] content)
+		{
+			data = content ?? new byte[0];
+			length = data.Length;
+		}
+
+		private void Ensure(int extra)
+		{
+			if (length + extra > data.Length)
+			{
+				byte[] grown = new byte[Math.Max(data.Length * 2, length + extra)];
+				Array.Copy(data, 0, grown, 0, length);
+				data = grown;
+			}
+		}
+
+		private void Need(int count)
+		{
+			if (position + count > length)
+			{
+				throw new SshException(1015, "SSH packet ended early (" + count + " bytes wanted at " + position + " of " + length + ").");
+			}
+		}
+
+		// writing
+
+		public void Jf(byte value) { Ensure(1); data[length++] = value; }
+		public void JE(int value) { Jf((byte)value); }
+		public void Jn(bool value) { Jf((byte)(value ? 1 : 0)); }
+
+		public void JK(int value)
+		{
+			Ensure(4);
+			ByteUtil.w(value & 0xffffffffL, data, length, 4);
+			length += 4;
+		}
+
+		public void X(byte[] bytes, int offset, int count)
+		{
+			Ensure(count);
+			Array.Copy(bytes, offset, data, length, count);
+			length += count;
+		}
+
+		public void r(byte[] bytes) { X(bytes, 0, bytes.Length); }
+
+		public void j(byte[] bytes, int offset, int count)
+		{
+			JK(count);
+			X(bytes, offset, count);
+		}
+
+		public void YE(byte[] bytes) { j(bytes, 0, bytes.Length); }
+		public void X(string text, string encoding) { YE(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
+		public void Yn(string text) { X(text, "UTF-8"); }
+		public void Yf(int count) { r(CryptoUtil.ME(count)); }
+
+		// reading
+
+		public int i() { return position; }
+		public void b(int value) { position = value; }
+
+		/// <summary>Steps over the message type.</summary>
+		public void b() { position++; }
+
+		/// <summary>Back to the start.</summary>
+		public void y() { position = 0; }
+
+		/// <summary>Bytes left to read.</summary>
+		public int r() { return length - position; }
+
+		/// <summary>The byte at an index.</summary>
+		public int E(int index) { return data[index]; }
+
+		public bool E() { Need(1); return data[position++] != 0; }
+
+		public long YS(int count)
+		{
+			Need(count);
+			long value = 0;
+			for (int index = 0; index < count; index++) value = (value << 8) | data[position++];
+			return value;
+		}
+
+		public int xi() { return (int)YS(4); }
+		public long xT() { return YS(8); }
+
+		public byte[] Yb(int count)
+		{
+			Need(count);
+			byte[] result = ByteUtil.K(data, position, count);
+			position += count;
+			return result;
+		}
+
+		public byte[] xr() { return Yb(xi()); }
+		public string YK(string encoding) { return Encoding.GetEncoding(encoding).GetString(xr()); }
+		public string xy() { return YK("UTF-8"); }
+
+		// the whole
+
+		public int n() { return length; }
+		public void T() { length = 0; position = 0; }
+		public byte[] S() { return data; }
+		public byte[] S(int offset) { return ByteUtil.K(data, offset, length - offset); }
+		public byte[] O() { return ByteUtil.K(data, 0, length); }
+		public void O(int offset, int count, byte[] target, int targetOffset) { Array.Copy(data, offset, target, targetOffset, count); }
+		public byte[] w(int offset, int count) { return ByteUtil.K(data, offset, count); }
+	}
+
+	/// <summary>
+	/// DER data of the GSSAPI exchange: qM writes an object identifier, pT reads one, pA gives the
+	/// bytes.
+	/// </summary>
+	internal class SshDataBuffer
+	{
+		private readonly System.IO.MemoryStream stream;
+		private int position;
+
+		public SshDataBuffer() { stream = new System.IO.MemoryStream(); }
+		public SshDataBuffer(byte[] data) { stream = new System.IO.MemoryStream(); stream.Write(data, 0, data.Length); }
+
+		public byte[] pA() { return stream.ToArray(); }
+
+		public void qM(string oid)
+		{
+			string[] parts = oid.Split('.');
+			System.IO.MemoryStream body = new System.IO.MemoryStream();
+			body.WriteByte((byte)(int.Parse(parts[0]) * 40 + int.Parse(parts[1])));
+			for (int index = 2; index < parts.Length; index++)
+			{
+				long value = long.Parse(parts[index]);
+				byte[] digits = new byte[10];
+				int count = 0;
+				do { digits[count++] = (byte)(value & 0x7f); value >>= 7; } while (value > 0);
+				for (int digit = count - 1; digit >= 0; digit--) body.WriteByte((byte)(digits[digit] | (digit > 0 ? 0x80 : 0)));
+			}
+			stream.WriteByte(6);
+			stream.WriteByte((byte)body.Length);
+			body.WriteTo(stream);
+		}
+
+		public string pT()
+		{
+			byte[] data = stream.ToArray();
+			if (data.Length < position + 2 || data[position] != 6) throw new SshException(1005, "Not an object identifier.");
+			int count = data[position + 1];
+			int start = position + 2;
+			position = start + count;
+			StringBuilder text = new StringBuilder();
+			text.Append(data[start] / 40).Append('.').Append(data[start] % 40);
+			long value = 0;
+			for (int index = start + 1; index < start + count; index++)
+			{
+				value = (value << 7) | (long)(data[index] & 0x7f);
+				if ((data[index] & 0x80) == 0) { text.Append('.').Append(value); value = 0; }
+			}
+			return text.ToString();
+		}
+	}
+}

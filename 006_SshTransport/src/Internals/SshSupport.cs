@@ -1,0 +1,314 @@
+using System;
+using System.Collections;
+using System.Text;
+using System.Threading;
+
+namespace SshTransport
+{
+	/// <summary>
+	/// Text, list and byte helpers of the SSH layer: name lists (b, f, JO split; dd, V, r join),
+	/// case-insensitive names (JS), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
+	/// (K), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
+	/// </summary>
+	internal static class ByteUtil
+	{
+		public static bool JS(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool Gy(string value) { return string.IsNullOrEmpty(value); }
+
+		/// <summary>Splits a name list at the separator; an empty text gives no names.</summary>
+		public static string[] JO(string value, string separator)
+		{
+			if (string.IsNullOrEmpty(value)) return new string[0];
+			return value.Split(new string[] { separator }, StringSplitOptions.None);
+		}
+
+		/// <summary>Splits at the separator, trimming each part when asked; empty parts are dropped.</summary>
+		public static string[] b(string value, string separator, bool trim) { return f(value, separator, trim, true); }
+
+		public static string[] f(string value, string separator, bool trim, bool dropEmpty)
+		{
+			if (value == null) return new string[0];
+			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
+			ArrayList result = new ArrayList();
+			foreach (string part in parts)
+			{
+				string item = trim ? part.Trim() : part;
+				if (dropEmpty && item.Length == 0) continue;
+				result.Add(item);
+			}
+			return (string[])result.ToArray(typeof(string));
+		}
+
+		public static string dd(string[] values, string separator) { return values == null ? "" : string.Join(separator, values); }
+		public static string V(string separator, string[] values) { return dd(values, separator); }
+
+		/// <summary>Joins count parts from start with the separator.</summary>
+		public static string r(string separator, string[] values, int start, int count)
+		{
+			return string.Join(separator, values, start, Math.Min(count, values.Length - start));
+		}
+
+		/// <summary>True when the list holds the name.</summary>
+		public static bool Jr(string[] values, string name)
+		{
+			foreach (string value in values) if (JS(value, name)) return true;
+			return false;
+		}
+
+		public static string D(string value, int start, int end) { return value.Substring(start, end - start); }
+		public static string JU(string value, int start) { return value.Substring(start); }
+		public static long z(string value) { return long.Parse(value.Trim()); }
+
+		public static byte[] K(byte[] data, int offset, int count)
+		{
+			byte[] result = new byte[count];
+			Array.Copy(data, offset, result, 0, count);
+			return result;
+		}
+
+		/// <summary>Bytes of a text in the given code (8: UTF-8, as Gq gives them).</summary>
+		public static byte[] K(int code, byte[] data) { return (byte[])data.Clone(); }
+
+		/// <summary>Kind 1 gives the MD5 digest of the bytes; kind 8 (UTF-8 text) gives them as they are.</summary>
+		public static byte[] G(int kind, byte[] data)
+		{
+			if (kind == 1)
+			{
+				using (var md5 = System.Security.Cryptography.MD5.Create()) return md5.ComputeHash(data);
+			}
+			return (byte[])data.Clone();
+		}
+
+		/// <summary>Milliseconds since 1970 (UTC).</summary>
+		public static long G() { return (DateTime.UtcNow.Ticks - 621355968000000000L) / TimeSpan.TicksPerMillisecond; }
+
+		public static byte[] Gq(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
+		public static string GO(byte[] data) { return Encoding.UTF8.GetString(data); }
+		public static string Gr(byte[] data) { return Convert.ToBase64String(data); }
+		public static byte[] c(string text) { return Convert.FromBase64String(text); }
+
+		public static bool q(byte[] a, byte[] b)
+		{
+			if (a == null || b == null || a.Length != b.Length) return a == b;
+			for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
+			return true;
+		}
+
+		/// <summary>Reads a big-endian number of count bytes.</summary>
+		public static int j(byte[] data, int offset, int count)
+		{
+			int value = 0;
+			for (int i = 0; i < count; i++) value = (value << 8) | data[offset + i];
+			return value;
+		}
+
+		public static int JV(byte[] data, int offset) { return j(data, offset, 4); }
+
+		/// <summary>Writes the value big-endian into count bytes.</summary>
+		public static void w(long value, byte[] data, int offset, int count)
+		{
+			for (int i = count - 1; i >= 0; i--)
+			{
+				data[offset + i] = (byte)value;
+				value >>= 8;
+			}
+		}
+
+		/// <summary>The value rounded up to a whole number of blocks.</summary>
+		public static int w(int value, int block) { return (value + block - 1) / block * block; }
+
+		public static byte[] GL(int value) { byte[] result = new byte[4]; w(value, result, 0, 4); return result; }
+		public static byte[] Ge(long value) { byte[] result = new byte[8]; w(value, result, 0, 8); return result; }
+
+		/// <summary>Hex of the value in count bytes, upper case when asked.</summary>
+		public static string A(long value, int count, bool upper)
+		{
+			string text = value.ToString(upper ? "X" : "x").PadLeft(count * 2, '0');
+			return text.Length > count * 2 ? text.Substring(text.Length - count * 2) : text;
+		}
+	}
+
+	/// <summary>
+	/// Hashtable and lock helpers: n puts, i gets, G walks the keys; j wakes the threads waiting on a
+	/// lock the caller holds.
+	/// </summary>
+	internal static class CollectionUtil
+	{
+		public static void n(Hashtable table, object key, object value) { table[key] = value; }
+		public static object i(Hashtable table, object key) { return key == null ? null : table[key]; }
+		public static IEnumerator G(Hashtable table) { return new ArrayList(table.Keys).GetEnumerator(); }
+		public static IEnumerator T(ICollection values) { return new ArrayList(values).GetEnumerator(); }
+		public static void j(object syncRoot) { Monitor.PulseAll(syncRoot); }
+	}
+
+	/// <summary>Array copy (i) and the millisecond clock (r).</summary>
+	internal static class BufferCopy
+	{
+		public static void i(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static long r() { return ByteUtil.G(); }
+	}
+
+	/// <summary>
+	/// Constants of the SSH layer: k the empty array, dnr the line end, X whether FIPS mode is on,
+	/// L whether GSSAPI (Kerberos) sign-in can be had (it needs Windows SSPI, so not here).
+	/// </summary>
+	internal static class SshConstants
+	{
+		public static readonly byte[] k = new byte[0];
+		public static readonly byte[] dnr = new byte[] { 13, 10 };
+		public static bool X = false;
+		public static bool L = false;
+	}
+
+	/// <summary>Wildcard match: K(value, pattern) where '*' stands for any text and '?' for one character.</summary>
+	internal static class ndX
+	{
+		public static bool K(string value, string pattern) { return SecurityHelpers.np(pattern, value); }
+	}
+
+	/// <summary>
+	/// Error of the SSH layer with its code (G); b and j give the code and message of any
+	/// exception.
+	/// </summary>
+	internal class SshException : Exception
+	{
+		private readonly int code;
+
+		public SshException(int code, string message) : base(message) { this.code = code; }
+		public SshException(Exception cause) : this(cause, b(cause), j(cause)) { }
+		public SshException(Exception cause, int code, string message) : base(message, cause) { this.code = code; }
+
+		public int G() { return code; }
+
+		public static int b(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
+		public static string j(Exception error) { return error == null ? "" : error.Message; }
+	}
+
+	/// <summary>
+	/// Untyped list: E adds, U counts, y and w read at an index, V removes at an index.
+	/// </summary>
+	internal class PacketQueue : PacketQueue<object>
+	{
+		public void E(object value) { Add(value); }
+		public object y(int index) { return this[index]; }
+		public object w(int index) { return this[index]; }
+		public void V(int index) { RemoveAt(index); }
+		public Array ToArray(Type type)
+		{
+			Array result = Array.CreateInstance(type, Count);
+			for (int index = 0; index < Count; index++) result.SetValue(this[index], index);
+			return result;
+		}
+	}
+
+	/// <summary>
+	/// One "Name=Value" configuration setting as the SSH classes read it: H(name) matches the name
+	/// (without an index in brackets), H() tells a query (no '=') from a setting, K and l give the
+	/// value, P as true/false, G as a number, E as a long, U the index in brackets.
+	/// </summary>
+	internal interface IConnectionOptions
+	{
+		bool H(string name);
+		bool H();
+		string K();
+		string l();
+		bool P();
+		int G();
+		long E();
+		string U();
+	}
+
+	internal sealed class ConnectionOption : IConnectionOptions
+	{
+		private readonly string name;
+		private readonly string index = "";
+		private readonly string value;
+
+		public ConnectionOption(string text)
+		{
+			int equals = text.IndexOf('=');
+			string key = (equals < 0 ? text : text.Substring(0, equals)).Trim();
+			value = equals < 0 ? null : text.Substring(equals + 1);
+			int bracket = key.IndexOf('[');
+			if (bracket > 0 && key.EndsWith("]"))
+			{
+				index = key.Substring(bracket + 1, key.Length - bracket - 2);
+				key = key.Substring(0, bracket);
+			}
+			name = key;
+		}
+
+		public bool H(string optionName) { return string.Equals(name, optionName, StringComparison.OrdinalIgnoreCase); }
+		public bool H() { return value == null; }
+		public string K() { return value ?? ""; }
+		public string l() { return K(); }
+		public bool P() { return SecurityHelpers.ParseBool(value, false); }
+		public int G() { return SecurityHelpers.ParseInt(value, 0); }
+		public long E() { long result; return long.TryParse(K().Trim(), out result) ? result : 0; }
+		public string U() { return index; }
+	}
+
+	/// <summary>
+	/// A point in time with its offset, read from "yyyyMMddHHmmss+hh:mm": A adds seconds, X formats
+	/// it (in UTC).
+	/// </summary>
+	internal sealed class nty
+	{
+		private readonly DateTimeOffset time;
+
+		public nty(string text)
+		{
+			time = DateTimeOffset.ParseExact(text, "yyyyMMddHHmmsszzz", System.Globalization.CultureInfo.InvariantCulture);
+		}
+
+		private nty(DateTimeOffset time) { this.time = time; }
+
+		public nty A(int seconds) { return new nty(time.AddSeconds(seconds)); }
+		public string X(string format) { return time.UtcDateTime.ToString(format, System.Globalization.CultureInfo.InvariantCulture); }
+	}
+
+	/// <summary>The empty data of an SSH message without a body.</summary>
+	internal class EmptyData
+	{
+		public static readonly byte[] o = new byte[0];
+	}
+
+	/// <summary>Base of the channel objects a session holds.</summary>
+	internal abstract class ChannelBase
+	{
+		public abstract object Clone();
+	}
+
+	/// <summary>
+	/// Events of an SSH session: uk disconnected, vg debug text, ut closed, uB error, ag/aW/ax
+	/// channel opened, closed, end of data; ua channel data; Ys/vM channel requests; aM channel
+	/// ready to send; Yv a channel the server opens.
+	/// </summary>
+	internal interface ISshEventSink
+	{
+		void uk(int code, string description);
+		void vg(string message, int level, string data);
+		void ut(int code, string description);
+		void uB(int code, string message);
+		void ag(string channelId);
+		void aW(string channelId);
+		void ax(string channelId);
+		void ua(string channelId, byte[] data);
+		void Ys(string channelId, string requestType, byte[] data, bool[] handled);
+		void vM(string channelId, string requestType, byte[] data);
+		void aM(string channelId);
+		void Yv(string channelType, string originator, byte[] data, bool[] accept);
+	}
+
+	/// <summary>
+	/// Sign-in events of an SSH session: aN the methods the server offers, Q the server's host key
+	/// to accept or refuse, ae a status text, QR a keyboard-interactive prompt.
+	/// </summary>
+	internal interface ISshAuthListener
+	{
+		void aN(string[] methods);
+		void Q(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept);
+		void ae(string message);
+		void QR(string name, string instruction, string prompt, string[] response, bool echo);
+	}
+}
