@@ -165,6 +165,12 @@ namespace Twitter.Connector
     internal class ConnectorException : Exception
     {
         private readonly string code;
+        /// <summary>The count a subclass reports (CounterBase.GetCount).</summary>
+        protected internal int v;
+
+        protected ConnectorException()
+        {
+        }
 
         public ConnectorException(string code, string message) : base(message)
         {
