@@ -400,6 +400,15 @@ namespace RssDataProvider
             return stats;
         }
 
+        /// <summary>Lets the queries of a connection that closes go.</summary>
+        public static void Remove(string connectionId)
+        {
+            lock (queries)
+            {
+                queries.RemoveAll(s => s.connectionId == connectionId);
+            }
+        }
+
         /// <summary>The queries of a connection and with an id (null for any).</summary>
         public static List<SQLStats> GetById(string connectionId, string id)
         {

@@ -118,6 +118,8 @@ namespace System.Data.CData.RSS
         public override void Close()
         {
             if (state == ConnectionState.Closed) return;
+            // The queries the connection ran (sys_querystats) go with it.
+            if (feed != null) QueryCache.Remove(feed.GetConnectionId());
             feed = null;
             state = ConnectionState.Closed;
             OnStateChange(new StateChangeEventArgs(ConnectionState.Open, ConnectionState.Closed));
