@@ -195,7 +195,7 @@ namespace RssDataProvider
                 }
                 throw new RSSException("Unable to bind the parameter: " + name + ".");
             }
-            if (e is SqlColumn && !(e is SqlConstantColumn) && !e.IsEvaluatable())
+            if (e is SqlGeneralColumn && !e.IsEvaluatable())
             {
                 string name = ((SqlColumn)e).GetColumnName();
                 FeedColumn column;
