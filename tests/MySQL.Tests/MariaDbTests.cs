@@ -24,6 +24,11 @@ namespace MySQL.Tests
         internal static readonly string Password = Setting("MYSQL_TEST_PASSWORD", "dp-pass");
         internal static readonly string Database = Setting("MYSQL_TEST_DATABASE", "dp_test");
 
+        // The SSH server .ci/run starts on this machine for the SSH tunnel (user and password of its test account).
+        internal static readonly int SshPort = int.Parse(Setting("SSH_TEST_PORT", "2222"));
+        internal static readonly string SshUser = Setting("SSH_TEST_USER", "dpssh");
+        internal static readonly string SshPassword = Setting("SSH_TEST_PASSWORD", "dpssh-pass");
+
         /// <summary>A connection handle with settings only; these tests open no data-access chain.</summary>
         private sealed class SettingsHandle : DataConnectionHandle
         {
@@ -157,6 +162,50 @@ namespace MySQL.Tests
                     tunnelled.Close();
                 }
             }
+        }
+
+        private static MySqlClientConnection OpenThroughSsh(string sshPassword, string fingerprint)
+        {
+            // UseSSH: the proxy settings of the client connection are the SSH server, user, password and fingerprint.
+            MySqlClientConnection c = new MySqlClientConnection(new SettingsHandle(), Host, Port, Database, User, Password, true, Host, SshPort, SshUser, sshPassword, fingerprint);
+            c.ApplyConnectionSettings();
+            return c;
+        }
+
+        [Fact]
+        public void AConnectionThroughAnSshTunnelRuns()
+        {
+            MySqlClientConnection tunnelled = OpenThroughSsh(SshPassword, null);
+            try
+            {
+                QueryContext insert = new QueryContext("INSERT INTO " + table + " (name, qty) VALUES (@name, 1)", 1, tunnelled);
+                insert.O("name", FieldType.UNDEFINED, "via ssh");
+                Assert.Equal(1, insert.S());
+                MySqlResultSet rows = new QueryContext("SELECT name FROM " + table, 1, tunnelled).c();
+                Assert.True(rows.Next());
+                Assert.Equal("via ssh", (string)rows.GetValue(0, FieldType.String));
+                rows.Close();
+            }
+            finally
+            {
+                tunnelled.Close();
+            }
+        }
+
+        [Fact]
+        public void TheSshServerRefusesAWrongSshPassword()
+        {
+            Exception error = Assert.ThrowsAny<Exception>(() => OpenThroughSsh(SshPassword + "-wrong", null));
+
+            Assert.Contains("authentication", error.Message.ToLowerInvariant());
+        }
+
+        [Fact]
+        public void AnSshHostKeyOtherThanTheGivenFingerprintIsRefused()
+        {
+            Exception error = Assert.ThrowsAny<Exception>(() => OpenThroughSsh(SshPassword, "00:11:22:33:44:55:66:77:88:99:aa:bb:cc:dd:ee:ff"));
+
+            Assert.Contains("host key has been rejected", error.Message);
         }
 
         [Fact]

@@ -34,6 +34,7 @@ namespace SshTransport
 		private int firewallPort;
 		private bool tcpKeepAlive, linger;
 		private int inBufferSize;
+		private SshException closeError;
 
 		public SshConnectionBase(object owner, Socket socket, object context)
 		{
@@ -153,6 +154,7 @@ namespace SshTransport
 			lock (dnx)
 			{
 				if (to()) return;
+				closeError = null;
 				engine = new SocketEngine(new Listener(this));
 				engine.n(remoteHost);
 				engine.O(remotePort);
@@ -294,12 +296,16 @@ namespace SshTransport
 
 		public void Jx(int code, string message) { OnErrorMessage(code, message); }
 
-		/// <summary>Reports an error in the received data and closes the connection.</summary>
+		/// <summary>Reports an error in the received data and closes the connection; GetCloseError keeps it.</summary>
 		public void j(SshException error)
 		{
+			closeError = error;
 			OnErrorMessage(error.G(), error.Message);
 			n(false, false);
 		}
+
+		/// <summary>The error in the received data that closed the last connection, if one did.</summary>
+		public SshException GetCloseError() { return closeError; }
 
 		// receiving
 

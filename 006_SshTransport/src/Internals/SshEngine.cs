@@ -69,7 +69,18 @@ namespace SshTransport
 				session.Is(timeout);
 				session.SetFirewall(firewallType, firewallHost, firewallPort, firewallUser, firewallPassword);
 			}
-			session.SetConnected(connect);
+			try
+			{
+				session.SetConnected(connect);
+			}
+			catch (SshException error)
+			{
+				// An error in what the server sent (a refused host key) closes the connection under the
+				// waiting call; that error is the one to report.
+				SshException cause = session.GetCloseError();
+				if (cause != null) throw cause;
+				throw error;
+			}
 		}
 
 		/// <summary>Opens a direct-tcpip channel to host:port and gives its id.</summary>
