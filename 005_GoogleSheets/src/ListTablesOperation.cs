@@ -47,7 +47,7 @@ namespace GoogleSheets {
 			dbf.YT("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = ErrorContext.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=falseand";
+			string query = ErrorContext.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)

@@ -4,7 +4,7 @@ namespace GoogleSheets {
 	/// <summary>
 	/// Loads schemas, sends the request, then writes one row per collected schema in that order.
 	/// </summary>
-	internal abstract class SchemaReadOperation :SheetsConnection,IApiMethod,IDescribed{
+	internal abstract class SchemaReadOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
 		protected internal ExpressionList<TableDescriptor> schemas=new ExpressionList<TableDescriptor>();
 		public abstract void LoadSchemas();
 		public abstract void ProcessRow(JsonWriter row);

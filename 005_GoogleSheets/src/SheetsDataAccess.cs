@@ -140,6 +140,9 @@ namespace GoogleSheets {
 				string name = query.GetExec().GetSPName();
 				string script = scripts.GetSchema(name + ".MIROREL");
 				if (script == null) throw new ApiException("", "The stored procedure [" + name + "] does not exist.");
+				// The arguments written in the EXEC statement ([@]name = value) are inputs too.
+				foreach (SqlColumn argument in query.GetExec().GetColumns())
+					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
 			string table = query.GetStatement().GetTableName();
@@ -235,8 +238,19 @@ namespace GoogleSheets {
 			Default(input, "ValueInputOption", "USER_ENTERED");
 			Default(input, "DateTimeRenderOption", "FORMATTED_STRING");
 			Default(input, "authtoken", connection.GetConnectionProperty("OAuthAccessToken"));
+			// The Drive operations (DriveProviderBase) read the connection's proxy, firewall,
+			// certificate, timeout and log settings under their own input names.
+			foreach (string[] pair in DriveInputs) Default(input, pair[0], connection.GetConnectionProperty(pair[1]));
+			Default(input, "proxy_auto", "false");
 			return input;
 		}
+
+		private static readonly string[][] DriveInputs = {
+			new string[] { "proxy_server", "ProxyServer" }, new string[] { "proxy_port", "ProxyPort" }, new string[] { "proxy_auto", "ProxyAutoDetect" },
+			new string[] { "proxy_user", "ProxyUser" }, new string[] { "proxy_password", "ProxyPassword" }, new string[] { "proxy_authscheme", "ProxyAuthScheme" },
+			new string[] { "proxy_ssltype", "ProxySSLType" }, new string[] { "firewall_server", "FirewallServer" }, new string[] { "firewall_port", "FirewallPort" },
+			new string[] { "firewall_user", "FirewallUser" }, new string[] { "firewall_password", "FirewallPassword" }, new string[] { "firewall_type", "FirewallType" },
+			new string[] { "sslcert", "SSLServerCert" }, new string[] { "timeout", "Timeout" }, new string[] { "logfile", "Logfile" }, new string[] { "verbosity", "Verbosity" } };
 
 		private static void Default(JsonWriter input, string name, string value) {
 			if (ErrorContext.fY(input.Hr(name)) && value != null) input.YT(name, value);

@@ -202,41 +202,6 @@ namespace GoogleSheets {
 		private static string Escape(string text) { return System.Security.SecurityElement.Escape(text ?? ""); }
 	}
 
-	/// <summary>
-	/// Lists Drive files (the spreadsheets and folders the tables come from): GET
-	/// {HostName}/drive/v3/files with the query, page size and page token of the input; one row a
-	/// file (id, name, mimetype, parents), the last one carrying NextPageToken while there are more.
-	/// </summary>
-	internal class ListResourcesOperation : IApiMethod {
-		public void Execute(IRequestContext context) {
-			string host = ErrorContext.YI(context.HY("HostName"), "https://www.googleapis.com").TrimEnd('/');
-			int limit = ErrorContext.YD(context.HY("Limit"), -1);
-			StringBuilder url = new StringBuilder(host).Append("/drive/v3/files?fields=").Append(Uri.EscapeDataString("nextPageToken,files(id,name,mimeType,parents)"));
-			url.Append("&pageSize=").Append(0 < limit && limit < 1000 ? limit : 1000);
-			string query = context.HY("Query");
-			if (!ErrorContext.Ys(context.HY("ShowTrashedFiles"), false))
-				query = ErrorContext.fY(query) ? "trashed=false" : "(" + query + ") and trashed=false";
-			url.Append("&q=").Append(Uri.EscapeDataString(query));
-			if (!ErrorContext.fY(context.HY("NextPageToken"))) url.Append("&pageToken=").Append(Uri.EscapeDataString(context.HY("NextPageToken")));
-			JsonWriter request = context.lo();
-			ConnectionHelpers.CopyParameters(context.lG(), request);
-			request.YT("url", url.ToString());
-			request.YT("requesttype", "GET");
-			if (ErrorContext.fY(request.Hr("authtoken"))) request.YT("authtoken", context.HY("OAuthAccessToken"));
-			System.Xml.Linq.XElement root = SheetsHttp.Parse(SheetsHttp.Get(context, request));
-			string next = SheetsHttp.Text(root, "nextPageToken");
-			System.Collections.Generic.List<System.Xml.Linq.XElement> files = new System.Collections.Generic.List<System.Xml.Linq.XElement>(SheetsHttp.Items(root, "files"));
-			for (int i = 0; i < files.Count && (limit < 0 || i < limit); i++) {
-				context.ar("id", SheetsHttp.Text(files[i], "id"));
-				context.ar("name", SheetsHttp.Text(files[i], "name"));
-				context.ar("mimetype", SheetsHttp.Text(files[i], "mimeType"));
-				foreach (System.Xml.Linq.XElement parent in SheetsHttp.Items(files[i], "parents")) context.ar("parents#", parent.Value);
-				if (i == files.Count - 1 && !ErrorContext.fY(next)) context.ar("NextPageToken", next);
-				context.le();
-			}
-		}
-	}
-
 	/// <summary>A JSON request through the HTTP step's settings (token, proxy, certificate), its body read as an element tree.</summary>
 	internal static class SheetsHttp {
 		public static string Get(IRequestContext context, JsonWriter request) {

@@ -89,6 +89,8 @@ namespace GoogleSheets {
 		public void m(int index, object value) { Insert(index, value); }
 		/// <summary>Sets the value at a place.</summary>
 		public void O(int index, object value) { this[index] = value; }
+		/// <summary>The value at a place.</summary>
+		public object s(int index) { return this[index]; }
 	}
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>

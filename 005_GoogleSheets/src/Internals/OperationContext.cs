@@ -213,6 +213,11 @@ namespace GoogleSheets {
 				case "googlesheetcopysheet": return new CopySheetAction();
 				case "googlesheetupdatesheet": return new RenameSheetAction();
 				case "googlesheetformatrange": return new FormatRangeAction();
+				case "googledrivecreatespreadsheet": return new CreateSpreadsheetOperation();
+				case "googledrivedeletespreadsheet":
+					request.YT("Id", request.Hr("SpreadsheetId"));
+					return new DeleteResourceOperation();
+				case "googledrivedownloadfile": return new DownloadFileOperation();
 			}
 			return null;
 		}

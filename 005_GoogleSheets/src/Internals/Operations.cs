@@ -12,6 +12,7 @@ namespace GoogleSheets {
 	internal interface IRequestContext {
 		string HY(string name);
 		string aS(string name, int index);
+		int Ha(string name);
 		void ar(string name, string value);
 		void le();
 		JsonWriter lG();

@@ -28,6 +28,8 @@ namespace GoogleSheets {
 
 		public string HY(string name) { return input.Hr(name); }
 		public string aS(string name, int index) { return input.Yk(name, index); }
+		/// <summary>How many values an input has.</summary>
+		public int Ha(string name) { return input.HG(name); }
 		public void ar(string name, string value) { current.YT(name, value); }
 		public JsonWriter lG() { return input; }
 		public JsonWriter lM() { return current; }

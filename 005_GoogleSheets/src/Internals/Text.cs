@@ -19,6 +19,7 @@ namespace GoogleSheets {
 		public int K() { return text.Length; }
 		public char m(int index) { return text[index]; }
 		public void t(int length) { text.Length = length; }
+		public void F(int length) { text.Length = length; }
 		public DescriptionBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
 		public override string ToString() { return text.ToString(); }
 	}

@@ -232,6 +232,20 @@ namespace GoogleSheets {
 			return name.TrimEnd('0', '1', '2', '3', '4', '5', '6', '7', '8', '9').ToLowerInvariant();
 		}
 
+		/// <summary>Bytes as base64 text.</summary>
+		public static string aU(byte[] value) { return value == null ? null : Convert.ToBase64String(value); }
+		/// <summary>Bytes as UTF-8 text.</summary>
+		public static string aQ(byte[] value) { return value == null ? null : Encoding.UTF8.GetString(value); }
+		/// <summary>Whether two byte arrays hold the same bytes.</summary>
+		public static bool OD(byte[] a, byte[] b) {
+			if (a == null || b == null) return a == b;
+			if (a.Length != b.Length) return false;
+			for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
+			return true;
+		}
+		/// <summary>A new unique id (the request id of a request that must not run twice).</summary>
+		public static string t() { return Guid.NewGuid().ToString("N"); }
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
@@ -248,6 +262,8 @@ namespace GoogleSheets {
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
 		public static string q(DescriptionBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
 		public static string[] m(string value, string separator) { return ErrorContext.KY(value, separator); }
+		/// <summary>The parts of a text between the separators.</summary>
+		public static string[] Substring(string value, string separator) { return value.Split(new string[] { separator }, StringSplitOptions.None); }
 		public static string m(string value, int begin, int end) { return Substring(value, begin, end); }
 	}
 
@@ -281,5 +297,32 @@ namespace GoogleSheets {
 	internal static class ArrayHelpers {
 		public static void S(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
 		public static long t() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+	}
+
+	/// <summary>Settings read as values: g a flag ("true", "yes", "1" or "on"), W a whole number (0 when there is none).</summary>
+	internal static class BoolParser {
+		public static bool g(string value) {
+			if (string.IsNullOrEmpty(value)) return false;
+			string v = value.Trim();
+			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
+		}
+		public static int W(string value) { return ErrorContext.YD(value, 0); }
+	}
+
+	/// <summary>
+	/// The log file of a component (Logfile input): E gives the writer of a file; d writes a line
+	/// of a level from a format and its values, O a line of text.
+	/// </summary>
+	internal sealed class LogWriter {
+		private readonly string file;
+		private LogWriter(string file) { this.file = file; }
+
+		public static LogWriter E(string file) { return string.IsNullOrEmpty(file) ? null : new LogWriter(Environment.ExpandEnvironmentVariables(file)); }
+
+		public void d(int level, string format, params string[] values) { O(level, string.Format(CultureInfo.InvariantCulture, format, (object[])values)); }
+
+		public void O(int level, string text) {
+			lock (typeof(LogWriter)) System.IO.File.AppendAllText(file, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + text + Environment.NewLine);
+		}
 	}
 }

@@ -1,0 +1,69 @@
+using System;
+using System.Data;
+using System.Data.CData.GoogleSheets;
+using System.Linq;
+using EvdeFen.Sql;
+using GoogleSheets;
+using Xunit;
+
+namespace GoogleSheets.Tests {
+	/// <summary>
+	/// The Drive side of the connection, against the local service reached as the proxy: with no
+	/// Spreadsheet setting the tables come from the Drive listing of spreadsheets, and the Drive
+	/// procedures send their Drive request.
+	/// </summary>
+	public class DriveTests {
+		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+		private const string Spreadsheet =
+			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
+			"{\"properties\":{\"sheetId\":0,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
+		private const string Files =
+			"{\"files\":[{\"id\":\"" + Id + "\",\"name\":\"Budget\",\"mimeType\":\"application/vnd.google-apps.spreadsheet\",\"parents\":[\"root\"]}]}";
+
+		private static DataConnectionCore Connect(LocalSheetsServer server) {
+			DataConnectionCore connection = new DataConnectionCore("net48");
+			System.Collections.Hashtable settings = new System.Collections.Hashtable();
+			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+			settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+			settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+			settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+			connection.SetConnectionPropertyProvider(settings);
+			return connection;
+		}
+
+		[Fact]
+		public void TablesComeFromTheDriveListingOfSpreadsheets() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? Files :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				TableInfo[] tables = Connect(server).GetTables(null, null, null);
+
+				string listing = server.Requests.First(r => r.StartsWith("GET /drive/v3/files?"));
+				Assert.Contains("q=" + Uri.EscapeDataString("trashed=false and mimeType='application/vnd.google-apps.spreadsheet'"), listing);
+				Assert.Contains("Budget_Sheet1", tables.Select(t => t.GetTableName()));
+				Assert.All(server.Authorizations, a => Assert.Equal("Bearer test-token", a));
+			}
+		}
+
+		[Fact]
+		public void CreateSpreadsheetCreatesTheDriveFile() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? "{\"id\":\"1Newxxxxx\",\"name\":\"Plan\"}" : null)) {
+				DataConnectionCore connection = Connect(server);
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "EXEC CreateSpreadsheet @Title = 'Plan', @Starred = 'true'");
+				IResultSet result = statement.ExecuteResultSet(new QueryParameterCollection());
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(result, "CreateSpreadsheet", 0));
+
+				Assert.Equal("POST /drive/v3/files?supportsTeamDrives=true", server.Requests.Single());
+				string body = server.Bodies.Single().Replace(" ", "");
+				Assert.Contains("\"name\":\"Plan\"", body);
+				Assert.Contains("\"mimeType\":\"application/vnd.google-apps.spreadsheet\"", body);
+				Assert.Contains("\"starred\":true", body);
+				Assert.Equal("1Newxxxxx", table.Rows[0]["Id"]);
+				Assert.Equal("TRUE", table.Rows[0]["Success"]);
+			}
+		}
+	}
+}
