@@ -35,5 +35,8 @@ namespace ODataProvider
 
 		/// <summary>The connection string of the cache database, or null.</summary>
 		public string m() { return this.connectionString; }
+
+		/// <summary>The folder the provider keeps its schema files in when no Location is set.</summary>
+		public string r() { return ConnectionProperties.GetConnectionProperty("DefaultLocation"); }
 	}
 }

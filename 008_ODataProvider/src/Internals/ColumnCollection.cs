@@ -20,16 +20,11 @@ namespace ODataProvider
 		/// <summary>The name of the column at the index.</summary>
 		public string i(int index) { return this.h(index).GetColumnName(); }
 
+		/// <summary>The index of the column of that name (by the property when given), -1 when none.</summary>
+		public int W(string name, string propertyName) { return this.FindIndex(propertyName, name); }
+
 		/// <summary>The columns as an array.</summary>
 		public ColumnInfo[] W() { return this.g.ToArray(); }
-
-		/// <summary>Keeps only the columns whose property (SchemaName, TableName, ColumnName...) matches the LIKE pattern.</summary>
-		public void s(int context, string pattern, string propertyName)
-		{
-			ColumnInfo[] kept = this.Filter(context, pattern, propertyName);
-			this.g.Clear();
-			this.g.AddRange(kept);
-		}
 
 		protected internal override string GetKey(ColumnInfo item) { return item.GetColumnName(); }
 

@@ -20,5 +20,6 @@ namespace ODataProvider
 		EvaluationOptions GetSecondaryCache();
 		object GetExtensionObject(Type extensionType);
 		IQueryEvaluation CreateQueryEvaluation();
+		MetadataStore GetSchemaCache();
 	}
 }

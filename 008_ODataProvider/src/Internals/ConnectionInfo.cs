@@ -82,5 +82,12 @@ namespace ODataProvider
 
 		/// <summary>The rows of the table.</summary>
 		public BuilderState[] i(string name) { return this.Get(name).Rows.ToArray(); }
+
+		/// <summary>The table as a result: its columns and rows.</summary>
+		public EvdeFen.Sql.IResultSet W(string name)
+		{
+			Table table = this.Get(name);
+			return new RowsResultSet(table.Columns, table.Rows.ToArray());
+		}
 	}
 }

@@ -87,6 +87,9 @@ namespace ODataProvider
 	internal sealed class ColumnSetMarker : ColumnCollection
 	{
 		public ColumnSetMarker(ColumnInfo[] columns) : base(columns) { }
+
+		/// <summary>Whether the column at the index is a key column.</summary>
+		public bool gi(int index) { return this.h(index).GetIsKey(); }
 	}
 }
 

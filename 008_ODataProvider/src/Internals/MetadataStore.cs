@@ -43,6 +43,32 @@ namespace ODataProvider
 			}
 		}
 
+		private SqlTable table;
+		private string batchId;
+		private SqlParser statement;
+
+		/// <summary>Keeps the rows of the last statement that changed data, with its table, batch id and parsed text.</summary>
+		public void Set(SqlTable table, string batchId, SqlParser statement, ValueList<BuilderState> changed)
+		{
+			lock (this)
+			{
+				this.table = table;
+				this.batchId = batchId;
+				this.statement = statement;
+				this.rows.Clear();
+				if (changed != null) this.rows.AddRange(changed);
+			}
+		}
+
+		/// <summary>The table of the last statement kept.</summary>
+		public SqlTable q() { return this.table; }
+
+		/// <summary>The batch id of the last statement kept.</summary>
+		public string u() { return this.batchId; }
+
+		/// <summary>The parsed text of the last statement kept.</summary>
+		public SqlParser h() { return this.statement; }
+
 		/// <summary>Drops every row kept.</summary>
 		public void nn()
 		{
@@ -50,6 +76,9 @@ namespace ODataProvider
 			{
 				this.tables.Clear();
 				this.rows.Clear();
+				this.table = null;
+				this.batchId = null;
+				this.statement = null;
 			}
 		}
 	}

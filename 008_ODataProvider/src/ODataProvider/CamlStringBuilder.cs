@@ -28,6 +28,12 @@ namespace ODataProvider
 		/// <summary>The length.</summary>
 		public int X() { return this.text.GetLength(); }
 
+		/// <summary>The length.</summary>
+		public int GetLength() { return this.text.GetLength(); }
+
+		/// <summary>Cuts the text to the length.</summary>
+		public void SetLength(int length) { this.text.SetLength(length); }
+
 		public override string ToString() { return this.text.GetText(); }
 	}
 }

@@ -18,7 +18,7 @@ namespace ODataProvider {
     /// fields near the end can be reassigned by any caller, which changes what later lookups
     /// return.
     /// </summary>
-    internal sealed class ConnectionProperties
+    internal sealed partial class ConnectionProperties
     {
         /// <summary>
         /// Filled on the first call to GetOperators and then shared by every caller. The same array
@@ -1124,14 +1124,6 @@ namespace ODataProvider {
                     ConnectionPropertyTable result = new ConnectionPropertyTable(list.ToArray());
                 return result;
       }
-     /// <summary>
-     /// Delegates directly to LicenseValidator.GetUpdateChecker and adds nothing of its own.
-     /// </summary>
-     public static UpdateChecker GetSession()
-    {
-      UpdateChecker result = LicenseValidator.GetUpdateChecker();
-      return result;
-    }
 
         /// <summary>
         /// Returns the unexpanded schema directory. Keep it in step with the Location record's

@@ -28,6 +28,21 @@ namespace ODataProvider {
 			this.metadata = results == null ? new ColumnInfo[0] : results.GetMetadata() ?? new ColumnInfo[0];
 		}
 
+		private EventHandler outputResultFetched;
+		private IDataTypeExtension typeExtension;
+
+		/// <summary>Handlers told when a procedure's result with output values is there (the result set is the sender).</summary>
+		internal void AddOutputResultFetched(EventHandler handler) { outputResultFetched += handler; }
+
+		/// <summary>The data type extension of the connection the result's values come from.</summary>
+		internal void AddCapabilityListener(IDataTypeExtension extension) { typeExtension = extension; }
+
+		/// <summary>Begins reading: a procedure's output values are handed on at once.</summary>
+		internal void Open() {
+			EventHandler handler = outputResultFetched;
+			if (handler != null && results is ISPResultSet) handler(results, EventArgs.Empty);
+		}
+
 		protected int GetDepth() { return 0; }
 		protected int GetFieldCount() { return metadata.Length; }
 		protected bool GetIsClosed() { return isClosed; }

@@ -98,7 +98,7 @@ namespace ODataProvider {
 						if (this.resolverName != null || this.connection == null) {
 							name = this.resolverName;
 						} else {
-							name = this.connection.GetConfigAsString(DbOptions.SourceResolvesFunctions, "");
+							name = this.connection.GetDbOptionStringOr(DbOptions.SourceResolvesFunctions, "");
 						}
 
 						if (column is SqlFormulaColumn) {

@@ -119,7 +119,7 @@ namespace ODataProvider {
 				// Any table type not listed here is reported as a missing table. Names are
 				// compared through sN, and sys_connection_props and sys_connection_properties
 				// share one layout.
-				throw new ConnectorException("", MessageFormatter3.c("The table [{0}] does not exist.", tableType));
+				throw new CompileException("", ErrorFactory2.c("The table [{0}] does not exist.", tableType));
 			}
 
 			return tableColumnList.W();
@@ -131,11 +131,11 @@ namespace ODataProvider {
 			EvdeFen.Sql.SqlParser queryParser = query.GetQuery();
 			if (queryParser.GetSelect() == null)
 			{
-				throw ProviderErrors.P(400, MessageFormatter3.c("Only SELECT queries can be executed on metadata tables.", new object[0]));
+				throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Only SELECT queries can be executed on metadata tables.", new object[0]));
 			}
 			EvdeFen.Sql.SqlQueryStatement select = queryParser.GetSelect();
 			EvdeFen.Sql.SqlTable fromTable = select.GetTable();
-			KeyValueMap<string, ColumnCollection> hashtable = new KeyValueMap<string, ColumnCollection>();
+			StringDictionary<string, ColumnResolver> hashtable = new StringDictionary<string, ColumnResolver>();
 			// The visitor runs only when the FROM table has a name. The column map is keyed by the
 			// lower-cased table name so that lookups made while visiting do not depend on the case
 			// the query used.
@@ -147,7 +147,7 @@ namespace ODataProvider {
 				EvdeFen.Sql.ColumnInfo[] columns = GetColumns(fromTable.GetCatalog(), fromTable.GetSchema(), fromTable.GetName());
 				if (!StringHelper.GD(select.GetTableName()))
 				{
-					hashtable.O(select.GetTableName().ToLower(), new ColumnCollection(columns));
+					hashtable.O(select.GetTableName().ToLower(), new ColumnResolver(columns));
 				}
 				FormulaRegistry formulas = new FormulaRegistry(connection);
 				formulas.BuildFromParser(queryParser, hashtable);
@@ -405,7 +405,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("GetSchemas", StringHelper.WL(exception), exception);
+				throw new CompileException("GetSchemas", StringHelper.WL(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (catalogs != null)
@@ -449,7 +449,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("GetCatalogs", StringHelper.WL(exception), exception);
+				throw new CompileException("GetCatalogs", StringHelper.WL(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (schemas != null)
@@ -473,14 +473,14 @@ namespace ODataProvider {
 			dbQueryOption.I = false;
 			// Table sorting is read from ConfigStore, while GetTablesViewsRows reads the same
 			// option through the connection.
-			dbQueryOption.x = ConfigStore.v.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
+			dbQueryOption.x = ConfigAccess.v.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
 			
 			TableInfoList tables;
 			try
 			{
 				// The listing call that also carries extra info is used only when customized table
 				// types are configured. Otherwise the plain typed listing is used.
-				if (ConfigStore.v.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) != null)
+				if (ConfigAccess.v.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) != null)
 				{
 					tables = connection.ListTableInfosWithInfo(catalogPattern, schemaPattern, tablePattern, tableTypes, dbQueryOption);
 				}
@@ -491,7 +491,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new ConnectorException("", StringHelper.WL(exception), exception);
+				throw new CompileException("", StringHelper.WL(exception), exception);
 			}
 			// The raw filter is applied again only when eU returns true for it with no builder,
 			// that is, in the cases where a null name was passed to the listing call.
@@ -539,7 +539,7 @@ namespace ODataProvider {
 
 		private ValueList<BuilderState> GetIdentityRows()
 		{
-			SchemaCache identityResult = connection.GetSchemaCache();
+			MetadataStore identityResult = connection.GetSchemaCache();
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (identityResult != null)
 			{
@@ -862,12 +862,12 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex)
 				{
-					connection.WriteLog(ExceptionMessages.X(ex), 1);
+					connection.WriteLog(StringHelper.WL(ex), 1);
 				}
 			}
 			else
 			{
-				ColumnOptions dbQueryOption = new ColumnOptions();
+				ColumnQueryOptions dbQueryOption = new ColumnQueryOptions();
 				dbQueryOption.e = true;
 				dbQueryOption.X = false;
 				dbQueryOption.v = true;
@@ -884,7 +884,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex2)
 				{
-					connection.WriteLog(ExceptionMessages.X(ex2), 1);
+					connection.WriteLog(StringHelper.WL(ex2), 1);
 				}
 			}
 			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -1059,7 +1059,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex)
 				{
-					connection.WriteLog(ExceptionMessages.X(ex), 1);
+					connection.WriteLog(StringHelper.WL(ex), 1);
 				}
 				return this.CreateForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
 			}
@@ -1069,7 +1069,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception ex)
 			{
-				connection.WriteLog(ExceptionMessages.X(ex), 1);
+				connection.WriteLog(StringHelper.WL(ex), 1);
 			}
 			return this.CreateForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -1789,7 +1789,7 @@ namespace ODataProvider {
 		/// </summary>
 		private static ValueList<ColumnOverride> LoadCustomColumns(EvdeFen.Sql.DbOptions customizedOption)
 		{
-			string[] configAsStringArray = ConfigStore.v.GetConfigAsStringArray(customizedOption);
+			string[] configAsStringArray = ConfigAccess.v.GetConfigAsStringArray(customizedOption);
 			if (configAsStringArray == null)
 			{
 				return new ValueList<ColumnOverride>();
@@ -1805,7 +1805,7 @@ namespace ODataProvider {
 					string sourceName = sqlTokenizer.NextToken().Value;
 					if (!sqlTokenizer.EOF())
 					{
-						throw new ConnectorException("ParseReference", MessageFormatter3.c("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
+						throw new CompileException("ParseReference", ErrorFactory2.c("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
 					if (!StringHelper.GD(outputName) && !StringHelper.GD(sourceName))
 					{
@@ -1816,7 +1816,7 @@ namespace ODataProvider {
 				{
 					// Every parse failure, including the invalid-value error thrown above, is
 					// wrapped again in a ConnectorException.
-					throw new ConnectorException("", StringHelper.WL(exception), exception);
+					throw new CompileException("", StringHelper.WL(exception), exception);
 				}
 			}
 			return overrides;
@@ -1935,7 +1935,7 @@ namespace ODataProvider {
 					}
 					catch (System.Exception ex)
 					{
-						throw new ConnectorException("", ExceptionMessages.X(ex), ex);
+						throw new CompileException("", StringHelper.WL(ex), ex);
 					}
 				}
 			}
@@ -1959,7 +1959,7 @@ namespace ODataProvider {
 					}
 					catch (System.Exception ex)
 					{
-						throw new ConnectorException("", ExceptionMessages.X(ex), ex);
+						throw new CompileException("", StringHelper.WL(ex), ex);
 					}
 				}
 			}
@@ -2076,7 +2076,7 @@ namespace ODataProvider {
 			rows.Add(CreateSqlInfoRow("SUPPORTS_BATCH_OPERATIONS", (connection.IsBulkKeywordEnabled("bulkinsert") || connection.IsBulkKeywordEnabled("bulkupdate") || connection.IsBulkKeywordEnabled("bulkdelete")) ? "YES" : "NO"));
 			rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)connection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
-			rows.Add(CreateSqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ConfigStore.v.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
+			rows.Add(CreateSqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ConfigAccess.v.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
 			return rows;
 		}
 
@@ -2091,7 +2091,7 @@ namespace ODataProvider {
 				for (int i = 0; i < values.Length; i++)
 				{
 					EvdeFen.Sql.DbOptions dbOption = (EvdeFen.Sql.DbOptions)values.GetValue(i);
-					object configAsObject = ConfigStore.v.GetConfigAsObject(dbOption);
+					object configAsObject = ConfigAccess.v.GetConfigAsObject(dbOption);
 					if (configAsObject != null)
 					{
 						if (configAsObject is string || configAsObject is bool || configAsObject is int)
@@ -2333,7 +2333,7 @@ namespace ODataProvider {
 					EvdeFen.Sql.QueryParameter queryParameter = ColumnInfoProvider.u(parameters, ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName());
 					if (queryParameter == null)
 					{
-						throw ProviderErrors.P(400, MessageFormatter3.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName()));
+						throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName()));
 					}
 					values[i] = queryParameter.GetValueAsString();
 				}
@@ -2403,7 +2403,7 @@ namespace ODataProvider {
 				EvdeFen.Sql.QueryParameter queryParameter = ColumnInfoProvider.u(parameters, ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName());
 				if (queryParameter == null)
 				{
-					throw ProviderErrors.P(400, MessageFormatter3.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName()));
+					throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName()));
 				}
 				return queryParameter.GetValueAsString();
 			}

@@ -63,6 +63,14 @@ namespace ODataProvider
 			}
 		}
 
+		/// <summary>Keeps only the items whose property matches the pattern (LIKE for context 5).</summary>
+		public void s(int context, string pattern, string propertyName)
+		{
+			T[] kept = this.Filter(context, pattern, propertyName);
+			this.g.Clear();
+			this.g.AddRange(kept);
+		}
+
 		/// <summary>Sorts the items.</summary>
 		public void Sort() { this.g.Sort(this.Compare); }
 

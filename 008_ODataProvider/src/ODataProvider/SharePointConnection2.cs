@@ -59,7 +59,7 @@ namespace ODataProvider
 		private string applicationName;
 		private string clientLabel;
 
-		public abstract ProviderInfo CreateProviderInfo();
+		public abstract ExecutionTypes CreateProviderInfo();
 		public SharePointConnection2() : this(null)
 		{
 		}

@@ -4,7 +4,7 @@ using System.Security;
 namespace ODataProvider
 {
 	/// <summary>The part's text helpers: empty checks, comparisons, formatting and escaping.</summary>
-	internal static class StringHelper
+	internal static partial class StringHelper
 	{
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool GD(string text) { return string.IsNullOrEmpty(text); }
@@ -230,7 +230,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>More text helpers of the part.</summary>
-	internal static class TextHelper
+	internal static partial class TextHelper
 	{
 		/// <summary>Whether two texts are equal, case ignored.</summary>
 		public static bool e(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
@@ -246,7 +246,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>The provider's SQL options (DbOptions), as the connections configure them.</summary>
-	internal static class ConfigAccess
+	internal static partial class ConfigAccess
 	{
 		/// <summary>The options every data source starts from.</summary>
 		public static readonly EvdeFen.Sql.DbOptionBuilder v = new EvdeFen.Sql.DbOptionBuilder();

@@ -599,4 +599,16 @@ namespace ODataProvider
 			}
 		}
 	}
+
+	internal sealed partial class ConnectionProperties
+	{
+     /// <summary>
+     /// Delegates directly to LicenseValidator.GetUpdateChecker and adds nothing of its own.
+     /// </summary>
+     public static UpdateChecker GetSession()
+    {
+      UpdateChecker result = LicenseValidator.GetUpdateChecker();
+      return result;
+    }
+	}
 }

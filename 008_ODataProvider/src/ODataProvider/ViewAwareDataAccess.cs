@@ -64,7 +64,7 @@ namespace ODataProvider {
             string catalogName = connection.GetCatalogName();
             string schemaName = connection.GetSchemaName();
             if (sources != null) {
-                for (int index = 0; index < sources.Count(); index++) {
+                for (int index = 0; index < sources.Count; index++) {
                     ViewSource source = sources.Get(index);
                     string[] names = source.GetNames(ViewSource.ViewsKind);
                     foreach (string name in names) {

@@ -773,7 +773,7 @@ namespace System.Data.CData.SharePoint {
           // With UseConnectionTimezone set, non-UTC values become UTC; without it, UTC values
           // become local time. Unspecified kinds are treated as local by ToUniversalTime.
           if (Connection != null) {
-            var convertToUtc = Connection.GetConnectionSettings().settings.UseConnectionTimezone;
+            var convertToUtc = Connection.GetConnectionSettings().settings.ConvertDateTimeToGmt;
             if (convertToUtc && dt.Kind != DateTimeKind.Utc) {
               dt = dt.ToUniversalTime();
             }

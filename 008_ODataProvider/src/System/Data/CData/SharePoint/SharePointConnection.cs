@@ -899,7 +899,7 @@ public void ClearWarnings() {
   [System.Runtime.InteropServices.ComVisible(false)]
   public class AboutSharePointConnectionTypeEditor: ProductInfoEditor {
   public override Object EditValue(ITypeDescriptorContext context, IServiceProvider provider, Object value) {
-  	Object result = r(0, context, provider, value);
+  	Object result = EditValue(0, context, provider, value);
   	return result;
   }
   } // class

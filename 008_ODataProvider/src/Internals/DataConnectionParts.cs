@@ -1,0 +1,354 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// The cache databases of a connection (CreateCacheDataAccess): the primary (Y) and secondary (a)
+	/// data access of the cache provider the settings name. No cache database provider is part of
+	/// this build, so both refuse with the provider's name; a() lets go of what was made.
+	/// </summary>
+	internal sealed class CacheAccess
+	{
+		private readonly SharePointConnection2 connection;
+
+		public CacheAccess(SharePointConnection2 connection)
+		{
+			this.connection = connection;
+		}
+
+		public IDataAccess Y(string providerName, NameValueStore properties)
+		{
+			return Open(providerName, properties);
+		}
+
+		public IDataAccess a(string providerName, NameValueStore properties)
+		{
+			return Open(providerName, properties);
+		}
+
+		public void a()
+		{
+		}
+
+		private IDataAccess Open(string providerName, NameValueStore properties)
+		{
+			connection.WriteLog("Cache database requested: " + providerName, 2);
+			throw ErrorFactory2.e("CacheException", "The cache database provider {0} is not available.", providerName);
+		}
+	}
+
+	/// <summary>An API profile the connection reads its tables from (a .APIP file); Lp lets it go.</summary>
+	internal class ProfileStore
+	{
+		protected string location;
+
+		public string GetLocation() { return location; }
+
+		public virtual void Lp() { location = null; }
+	}
+
+	/// <summary>The API profile in a .APIP file at a path.</summary>
+	internal sealed class Pf : ProfileStore
+	{
+		public Pf(string path)
+		{
+			location = path;
+		}
+	}
+
+	/// <summary>
+	/// A schema script of the connection (the .rsd files in its Location folder) run for its rows:
+	/// m finds the script, G runs it. The script runtime is not part of this build, so a script
+	/// that is found is refused when it is run.
+	/// </summary>
+	internal class QueryHandle
+	{
+		protected readonly SharePointConnection2 connection;
+
+		public QueryHandle(SharePointConnection2 connection, object context)
+		{
+			this.connection = connection;
+		}
+
+		/// <summary>The script of that name in the connection's Location, or null when there is none.</summary>
+		public ExecutionTicket m(string scriptName)
+		{
+			string location = connection.GetLocation();
+			if (StringHelper.GD(location)) return null;
+			string path = System.IO.Path.Combine(location, scriptName);
+			return System.IO.File.Exists(path) ? new ExecutionTicket(path) : null;
+		}
+
+		public ValueList<BuilderState> G(ExecutionTicket ticket)
+		{
+			throw ErrorFactory2.e("ScriptException", "The schema script {0} cannot be run: the script runtime is not available.", ticket.Path);
+		}
+	}
+
+	/// <summary>A schema script found to run.</summary>
+	internal sealed class ExecutionTicket
+	{
+		public readonly string Path;
+
+		public ExecutionTicket(string path) { Path = path; }
+	}
+
+	/// <summary>A schema script run for its rows (s: by name; no rows when the script is optional and not there).</summary>
+	internal sealed class wm : QueryHandle
+	{
+		public wm(SharePointConnection2 connection, object context) : base(connection, context)
+		{
+		}
+
+		public ValueList<BuilderState> s(string scriptName, bool optional)
+		{
+			ExecutionTicket ticket = m(scriptName);
+			if (ticket == null)
+			{
+				if (optional) return new ValueList<BuilderState>();
+				throw ErrorFactory2.e("ScriptException", "The schema script {0} was not found.", scriptName);
+			}
+			return G(ticket);
+		}
+	}
+
+	/// <summary>The general batch manager: each statement of the batch runs on its own.</summary>
+	internal sealed class Uh : BatchOperationManager
+	{
+		public Uh(SharePointConnection2 connection) : base(connection)
+		{
+		}
+	}
+
+	/// <summary>The bulk batch manager (a BULK_* keyword of the statement kind): the statements run as a batch.</summary>
+	internal sealed class ml : BatchOperationManager
+	{
+		public ml(SharePointConnection2 connection) : base(connection)
+		{
+		}
+	}
+
+	/// <summary>
+	/// The metadata cache of a connection: tables, views, columns and procedures asked once are kept
+	/// (by their restrictions) and given again until i() clears them. G tells which cache flags the
+	/// connection's settings set (CacheMetadata).
+	/// </summary>
+	internal sealed class SchemaCache2 : ProxyIDataAccess
+	{
+		private readonly Dictionary<string, object> entries = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+		public SchemaCache2(SharePointConnection2 connection, IDataAccess next) : base(connection, next)
+		{
+			lock (all) all.Add(this);
+		}
+
+		public static CacheFlags G(SharePointConnection2 connection)
+		{
+			CacheFlags flags = new CacheFlags();
+			flags.IsEnabled = connection.GetBoolProperty("cachemetadata", false);
+			return flags;
+		}
+
+		public void i()
+		{
+			lock (entries) entries.Clear();
+			lock (all) all.Remove(this);
+		}
+
+		private static readonly List<SchemaCache2> all = new List<SchemaCache2>();
+
+		/// <summary>Clears the metadata caches of every connection (RESET SCHEMA CACHE).</summary>
+		public static void Clear()
+		{
+			SchemaCache2[] caches;
+			lock (all) caches = all.ToArray();
+			foreach (SchemaCache2 cache in caches) lock (cache.entries) cache.entries.Clear();
+		}
+
+		private T Cached<T>(string kind, string a, string b, string c, Func<T> read) where T : class
+		{
+			string key = kind + "|" + a + "|" + b + "|" + c;
+			lock (entries)
+			{
+				object value;
+				if (entries.TryGetValue(key, out value)) return (T)value;
+			}
+			T result = read();
+			lock (entries) entries[key] = result;
+			return result;
+		}
+
+		public override TableInfo[] GetTables(string catalog, string schema, string table) { return Cached("tables", catalog, schema, table, () => base.GetTables(catalog, schema, table)); }
+		public override TableInfo[] GetViews(string catalog, string schema, string view) { return Cached("views", catalog, schema, view, () => base.GetViews(catalog, schema, view)); }
+		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return Cached("columns", catalog, schema, table, () => base.GetColumns(catalog, schema, table)); }
+		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return Cached("procedures", catalog, schema, procedure, () => base.GetProcedures(catalog, schema, procedure)); }
+		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return Cached("parameters", catalog, schema, procedure, () => base.GetProcedureParameters(catalog, schema, procedure)); }
+	}
+
+	/// <summary>
+	/// With CacheMetadata on, the metadata of the connection's cache is read again from the source
+	/// on a reset (the cached lists are dropped); otherwise it hands each call on.
+	/// </summary>
+	internal sealed class MetadataRefresher : ProxyIDataAccess
+	{
+		private readonly SharePointConnection2 connection;
+
+		public MetadataRefresher(SharePointConnection2 connection, IDataAccess next) : base(connection, next)
+		{
+			this.connection = connection;
+		}
+
+		public void Refresh()
+		{
+			connection.GetSchemaCache().nn();
+		}
+	}
+
+	/// <summary>The open results of the connections, closed when their connection is reset.</summary>
+	internal static class ResultSetManager
+	{
+		private static readonly Dictionary<SharePointConnection2, List<IResultSet>> open = new Dictionary<SharePointConnection2, List<IResultSet>>();
+
+		public static void Add(SharePointConnection2 connection, IResultSet result)
+		{
+			lock (open)
+			{
+				List<IResultSet> results;
+				if (!open.TryGetValue(connection, out results)) open[connection] = results = new List<IResultSet>();
+				results.Add(result);
+			}
+		}
+
+		/// <summary>Closes and forgets the open results of the connection.</summary>
+		public static void d(SharePointConnection2 connection)
+		{
+			List<IResultSet> results;
+			lock (open)
+			{
+				if (!open.TryGetValue(connection, out results)) return;
+				open.Remove(connection);
+			}
+			foreach (IResultSet result in results)
+			{
+				try { result.Close(); } catch (Exception) { }
+			}
+		}
+	}
+
+	/// <summary>Reading references and dotted names out of setting texts.</summary>
+	internal static class ValueExpressionHelper
+	{
+		/// <summary>
+		/// A reference text ("(name = Table.Column, Other.Column)"): a list of column references,
+		/// each either a dotted column name or "name = dotted column".
+		/// </summary>
+		public static SqlExpression u(SqlTokenizer tokenizer, SqlStatement statement)
+		{
+			string text = tokenizer.GetText().Trim();
+			if (text.StartsWith("(") && text.EndsWith(")")) text = text.Substring(1, text.Length - 2);
+			List<SqlExpression> items = new List<SqlExpression>();
+			foreach (string part in text.Split(','))
+			{
+				string entry = part.Trim();
+				if (entry.Length == 0) throw new SqlParseException("Empty reference.", text, -1);
+				int equals = entry.IndexOf('=');
+				if (equals >= 0)
+				{
+					items.Add(new SqlCriteria(Column(entry.Substring(0, equals)), ComparisonType.EQUAL, Column(entry.Substring(equals + 1))));
+				}
+				else
+				{
+					items.Add(Column(entry));
+				}
+			}
+			return items.Count == 1 ? items[0] : new SqlExpressionList(items.ToArray());
+		}
+
+		/// <summary>The catalog, schema and table of a dotted name; the parts not given are null.</summary>
+		public static string[] h(SqlTokenizer tokenizer)
+		{
+			string[] names = Split(tokenizer.GetText());
+			string[] parts = new string[3];
+			for (int i = 0; i < names.Length && i < 3; i++) parts[3 - names.Length + i] = names[i];
+			return parts;
+		}
+
+		/// <summary>Whether the expression is a parameter marker.</summary>
+		public static bool Y(SqlExpression expression)
+		{
+			return SqlValueExpression.IsParameter(expression);
+		}
+
+		private static SqlGeneralColumn Column(string text)
+		{
+			string[] names = Split(text);
+			if (names.Length == 1) return new SqlGeneralColumn(names[0]);
+			SqlTable table = names.Length == 2 ? new SqlTable(names[0]) : new SqlTable(names.Length > 3 ? names[names.Length - 4] : null, names[names.Length - 3], names[names.Length - 2]);
+			return new SqlGeneralColumn(table, names[names.Length - 1]);
+		}
+
+		private static string[] Split(string text)
+		{
+			List<string> names = new List<string>();
+			foreach (string name in text.Trim().Split('.'))
+			{
+				string value = ColumnInfoFactory.W(name.Trim());
+				if (value.Length == 0) throw new SqlParseException("Empty name.", text, -1);
+				names.Add(value);
+			}
+			if (names.Count > 4) throw new SqlParseException("Too many name parts.", text, -1);
+			return names.ToArray();
+		}
+	}
+
+	/// <summary>
+	/// The query evaluation of a connection: which statements its data access runs itself. A query
+	/// on the connection's own tables runs there; the engine evaluates the rest.
+	/// </summary>
+	internal class QueryEvaluatorBase : IQueryEvaluation
+	{
+		protected IDataConnection connection;
+
+		public virtual IQueryEvaluationResult CanExecute(SQLQuery query)
+		{
+			return new QueryEvaluationResult(query);
+		}
+
+		public IDataConnection GetConnection() { return connection; }
+
+		public void SetConnection(IDataConnection connection) { this.connection = connection; }
+	}
+
+	/// <summary>The newer general evaluation (NewGeneralEvaluation): the same answers.</summary>
+	internal sealed class Placeholder : QueryEvaluatorBase
+	{
+	}
+
+	internal static partial class ColumnInfoFactory
+	{
+		private static string primaryKeyNameFormat = "PK_{0}_{1}";
+
+		/// <summary>The name of the primary key a foreign key refers to (the catalog and schema take no part).</summary>
+		public static string m(string pkCatalog, string pkSchema, string pkTable, string pkColumn)
+		{
+			return string.Format(primaryKeyNameFormat, pkTable, pkColumn);
+		}
+
+		/// <summary>The extension columns a schema script lists: a row each, with its name, type and size.</summary>
+		public static ColumnResolver Uy(ValueList<BuilderState> rows, SharePointConnection2 connection)
+		{
+			ColumnResolver columns = new ColumnResolver();
+			for (int i = 0; i < rows.Count; i++)
+			{
+				BuilderState row = rows[i];
+				string name = row.Dk("ColumnName") ?? row.Dk("name");
+				if (StringHelper.GD(name)) continue;
+				int size = StringHelper.ss(row.Dk("Length"), 2000);
+				columns.Y(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, size));
+			}
+			return columns;
+		}
+	}
+}

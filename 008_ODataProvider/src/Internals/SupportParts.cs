@@ -1,0 +1,413 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	internal static partial class StringHelper
+	{
+		/// <summary>The place of the name in the names, letter case aside; -1 when it is not there.</summary>
+		public static int IndexOfIgnoreCase(string[] names, string name)
+		{
+			if (names == null) return -1;
+			for (int i = 0; i < names.Length; i++) if (string.Equals(names[i], name, StringComparison.OrdinalIgnoreCase)) return i;
+			return -1;
+		}
+
+		/// <summary>The message of an error ("" for none).</summary>
+		public static string GetExceptionMessage(Exception error) { return WL(error); }
+
+		/// <summary>The message of an error ("" for none).</summary>
+		public static string GetMessage(Exception error) { return WL(error); }
+
+		/// <summary>The text split at the separator, each part trimmed when asked; empty parts left out.</summary>
+		public static string[] Split(string text, bool trim, char separator)
+		{
+			List<string> parts = new List<string>();
+			if (text == null) return parts.ToArray();
+			foreach (string part in text.Split(separator))
+			{
+				string value = trim ? part.Trim() : part;
+				if (value.Length > 0) parts.Add(value);
+			}
+			return parts.ToArray();
+		}
+
+		/// <summary>A yes/no text (true, yes, on, 1 and their opposites), else the default.</summary>
+		public static bool ParseBool(string text, bool defaultValue) { return sh(text, defaultValue); }
+	}
+
+	internal static class ValueListReadExtensions
+	{
+		public static T Get<T>(this ValueList<T> list, int index) { return list[index]; }
+
+		public static T GetItem<T>(this ValueList<T> list, int index) { return list[index]; }
+
+		public static int GetCount<T>(this ValueList<T> list) { return list.Count; }
+
+		public static T[] ToArray<T>(this ValueList<T> list, Type type) { return list.ToArray(); }
+
+		public static void Put<TKey, TValue>(this StringDictionary<TKey, TValue> map, TKey key, TValue value) { map[key] = value; }
+
+		/// <summary>Adds the tables at the end of the list.</summary>
+		public static void AddRange(this TableInfoList list, TableInfo[] tables) { list.m(tables); }
+	}
+
+	/// <summary>
+	/// A statement run on a connection for the engine's own use (a view's query, a rewritten query):
+	/// the connection, parsed query, command type and fetch mode are set one by one, then it is
+	/// prepared and run; Close lets its result go.
+	/// </summary>
+	internal sealed class CachedCommand : StatementExecutor
+	{
+		public void SetConnection(SharePointConnection2 connection) { SetSource(connection); }
+
+		public void SetQuery(SqlParser query) { SetParsedSQL(query); }
+
+		public void SetCommandType(int commandType) { SetType(commandType); }
+
+		public void SetFetchMode(int mode) { SetCommandBehavior(mode); }
+
+		public void Close() { Dispose(); }
+	}
+
+	/// <summary>Receives decoded characters.</summary>
+	internal interface ITextSink
+	{
+		void OnCharacters(char[] buffer, int offset, int count);
+	}
+
+	/// <summary>Receives the elements of a JSON document: a key opens an element of its name, its text value is the element's text.</summary>
+	internal interface IEventHandler
+	{
+		void OnStartElement(string name);
+		void AppendText(string value);
+		void EndElement(string name);
+		void OnWarning(int code, string message);
+		void OnDoctype(string value);
+		void OnEntity(string name);
+	}
+
+	/// <summary>Decodes bytes in an encoding, as they arrive, and hands the characters to the sink.</summary>
+	internal sealed class TextDecoder
+	{
+		private readonly Decoder decoder;
+		private readonly ITextSink sink;
+
+		public TextDecoder(string encoding, ITextSink sink)
+		{
+			this.decoder = Encoding.GetEncoding(encoding).GetDecoder();
+			this.sink = sink;
+		}
+
+		public void Write(byte[] buffer, int offset, int count)
+		{
+			char[] chars = new char[decoder.GetCharCount(buffer, offset, count)];
+			int n = decoder.GetChars(buffer, offset, count, chars, 0);
+			if (n > 0) sink.OnCharacters(chars, 0, n);
+		}
+	}
+
+	/// <summary>
+	/// Reads a JSON document given in pieces and reports it as elements: the document is the element
+	/// "json", each key of an object an element of that name, each item of an array an element
+	/// "array"; string, number and literal values are the text of their element.
+	/// </summary>
+	internal sealed class JsonTokenReader
+	{
+		private readonly IEventHandler handler;
+		private readonly StringBuilder pending = new StringBuilder();
+		private string options = "";
+
+		public JsonTokenReader(IEventHandler handler)
+		{
+			this.handler = handler;
+		}
+
+		/// <summary>Takes the reader's settings (name=value).</summary>
+		public void Configure(string setting) { options = setting; }
+
+		/// <summary>Takes the next characters; the document is read once it is complete.</summary>
+		public void Parse(char[] buffer, int offset, int count)
+		{
+			pending.Append(buffer, offset, count);
+			string text = pending.ToString();
+			if (!IsComplete(text)) return;
+			pending.Length = 0;
+			int position = 0;
+			SkipSpace(text, ref position);
+			handler.OnStartElement("json");
+			ReadValue(text, ref position);
+			handler.EndElement("json");
+		}
+
+		private static bool IsComplete(string text)
+		{
+			int depth = 0;
+			bool inString = false, started = false;
+			for (int i = 0; i < text.Length; i++)
+			{
+				char c = text[i];
+				if (inString)
+				{
+					if (c == '\\') i++;
+					else if (c == '"') inString = false;
+				}
+				else if (c == '"') inString = true;
+				else if (c == '{' || c == '[') { depth++; started = true; }
+				else if (c == '}' || c == ']') depth--;
+			}
+			return started && depth == 0 && !inString;
+		}
+
+		private void ReadValue(string text, ref int position)
+		{
+			SkipSpace(text, ref position);
+			if (position >= text.Length) throw new CompileException("JsonParse", "Unexpected end of the JSON document.");
+			char c = text[position];
+			if (c == '{')
+			{
+				position++;
+				SkipSpace(text, ref position);
+				if (text[position] == '}') { position++; return; }
+				while (true)
+				{
+					SkipSpace(text, ref position);
+					string name = ReadString(text, ref position);
+					SkipSpace(text, ref position);
+					Expect(text, ref position, ':');
+					handler.OnStartElement(name);
+					ReadValue(text, ref position);
+					handler.EndElement(name);
+					SkipSpace(text, ref position);
+					if (text[position] == ',') { position++; continue; }
+					Expect(text, ref position, '}');
+					return;
+				}
+			}
+			if (c == '[')
+			{
+				position++;
+				SkipSpace(text, ref position);
+				if (text[position] == ']') { position++; return; }
+				while (true)
+				{
+					handler.OnStartElement("array");
+					ReadValue(text, ref position);
+					handler.EndElement("array");
+					SkipSpace(text, ref position);
+					if (text[position] == ',') { position++; continue; }
+					Expect(text, ref position, ']');
+					return;
+				}
+			}
+			if (c == '"')
+			{
+				handler.AppendText(ReadString(text, ref position));
+				return;
+			}
+			int start = position;
+			while (position < text.Length && ",}] \t\r\n".IndexOf(text[position]) < 0) position++;
+			string literal = text.Substring(start, position - start);
+			if (literal != "null") handler.AppendText(literal);
+		}
+
+		private static string ReadString(string text, ref int position)
+		{
+			Expect(text, ref position, '"');
+			StringBuilder value = new StringBuilder();
+			while (text[position] != '"')
+			{
+				char c = text[position++];
+				if (c != '\\') { value.Append(c); continue; }
+				char e = text[position++];
+				switch (e)
+				{
+					case 'n': value.Append('\n'); break;
+					case 'r': value.Append('\r'); break;
+					case 't': value.Append('\t'); break;
+					case 'b': value.Append('\b'); break;
+					case 'f': value.Append('\f'); break;
+					case 'u': value.Append((char)Convert.ToInt32(text.Substring(position, 4), 16)); position += 4; break;
+					default: value.Append(e); break;
+				}
+			}
+			position++;
+			return value.ToString();
+		}
+
+		private static void Expect(string text, ref int position, char c)
+		{
+			if (position >= text.Length || text[position] != c) throw new CompileException("JsonParse", "Expected '" + c + "' at " + position + " of the JSON document.");
+			position++;
+		}
+
+		private static void SkipSpace(string text, ref int position)
+		{
+			while (position < text.Length && char.IsWhiteSpace(text[position])) position++;
+		}
+	}
+
+	/// <summary>A file read as bytes.</summary>
+	internal sealed class FileSource
+	{
+		private readonly FileStream stream;
+
+		public FileSource(string fileName)
+		{
+			stream = new FileStream(fileName, FileMode.Open, FileAccess.Read);
+		}
+
+		public int Read(byte[] buffer, int offset, int count) { return stream.Read(buffer, offset, count); }
+
+		public void Close() { stream.Dispose(); }
+	}
+
+	/// <summary>Receives the events of the XML reader (MetadataReader) as it reads a document.</summary>
+	internal interface IXmlEventHandler : ISessionHandler
+	{
+	}
+
+	/// <summary>The server refused or dropped the connection; K is the error code.</summary>
+	internal class ConnectionRefusedException : DirectoryException
+	{
+		public ConnectionRefusedException(Exception inner) : base(inner) { }
+
+		public ConnectionRefusedException(int code, string message) : base(code, message) { }
+
+		public int K() { return G(); }
+	}
+
+	/// <summary>An operation of a component failed; K is the error code.</summary>
+	internal class OperationFailedException : DirectoryException
+	{
+		public OperationFailedException(Exception inner) : base(inner) { }
+
+		public int K() { return G(); }
+	}
+
+	/// <summary>An error the server reported with its own code.</summary>
+	internal class SPOSException : Exception
+	{
+		private readonly int serverCode;
+
+		public SPOSException(int serverCode, string message) : base(message) { this.serverCode = serverCode; }
+
+		public int GetServerCode() { return serverCode; }
+	}
+
+	/// <summary>An error of the connection to a server of a cluster (failover).</summary>
+	internal class ClusterException : CompileException
+	{
+		public ClusterException(string code, string message) : base(code, message) { }
+	}
+
+	/// <summary>The reader of the XML nodes, namespaces and attributes the XML reader gives.</summary>
+	internal static class XmlDomReadExtensions
+	{
+		public static string GetPrefix(this NamespaceEntry entry) { return entry.W(); }
+		public static string GetUri(this NamespaceEntry entry) { return entry.O(); }
+		public static string GetName(this AttributeEntry entry) { return entry.X(); }
+		public static string GetValue(this AttributeEntry entry) { return entry.d(); }
+		public static string GetNamespace(this AttributeEntry entry) { return entry.b(); }
+		public static string GetPrefix(this AttributeEntry entry) { return entry.a(); }
+		public static string GetName(this XmlNode node) { return node.a(); }
+		public static string GetValue(this XmlNode node) { return node.na(); }
+		public static string GetNamespace(this XmlNode node) { return node.Y(); }
+		public static string GetPrefix(this XmlNode node) { return node.V(); }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>Message texts the provider's errors are looked up by.</summary>
+	internal static class Strings
+	{
+		public const string Parameters_ = "The parameters do not match the parameters of the statement.";
+	}
+
+	internal static class XmlTextParserExtensions
+	{
+		private static readonly System.Text.RegularExpressions.Regex reference = new System.Text.RegularExpressions.Regex("&(#x[0-9a-fA-F]+|#[0-9]+|lt|gt|amp|quot|apos);");
+
+		/// <summary>A value with its XML character and entity references replaced by their characters.</summary>
+		public static string ResolveValue(this XmlTextParser parser, string value)
+		{
+			if (value == null) return null;
+			return reference.Replace(value, delegate (System.Text.RegularExpressions.Match m)
+			{
+				string name = m.Groups[1].Value;
+				switch (name)
+				{
+					case "lt": return "<";
+					case "gt": return ">";
+					case "amp": return "&";
+					case "quot": return "\"";
+					case "apos": return "'";
+				}
+				int code = name.StartsWith("#x") ? Convert.ToInt32(name.Substring(2), 16) : int.Parse(name.Substring(1));
+				return char.ConvertFromUtf32(code);
+			});
+		}
+	}
+}
+
+namespace ODataProvider
+{
+	internal static class BuilderListExtensions
+	{
+		/// <summary>Adds the rows at the end of the list.</summary>
+		public static void W(this ValueList<BuilderState> list, ValueList<BuilderState> rows) { if (rows != null) list.AddRange(rows); }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>A batch manager's options: SetBatchSize(1, n) sets the insert options, (2, n) the update options.</summary>
+	internal interface mA
+	{
+		void SetBatchSize(int kind, int options);
+	}
+
+	/// <summary>
+	/// The layer of the data access chain that evaluates what the source cannot (SupportEnhancedSQL:
+	/// joins, aggregates and functions on the rows the next layer gives); MockQueries makes the
+	/// statements run be written to the console.
+	/// </summary>
+	internal class WrappedDataAccess : ProxyIDataAccess
+	{
+		public static bool MockQueries = false;
+
+		public WrappedDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next)
+		{
+		}
+	}
+}
+
+namespace EvdeFen.Sql.Metadata
+{
+	/// <summary>The formulas and constants of a statement's select list by alias (FormulaRegistry).</summary>
+	internal interface IFormulaLookup
+	{
+		EvdeFen.Sql.IFormula FindFormula(string name);
+		EvdeFen.Sql.SqlValue FindConstant(string name);
+	}
+}
+
+namespace ODataProvider
+{
+	internal static class EngineValueExtensions
+	{
+		/// <summary>The value as a number, or the default when it is none.</summary>
+		public static decimal GetValueAsNumber(this SqlValue value, decimal defaultValue)
+		{
+			try { return value.GetValueType() == SqlValueType.NULL ? defaultValue : value.GetValueAsNumber(); }
+			catch (FormatException) { return defaultValue; }
+		}
+
+		/// <summary>Whether the map holds the key.</summary>
+		public static bool ContainsKey<TKey, TValue>(this StringDictionary<TKey, TValue> map, object key) { return key is TKey && map.ContainsKey((TKey)key); }
+	}
+}

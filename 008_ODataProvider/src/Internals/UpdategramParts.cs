@@ -1,0 +1,267 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+using System.Xml;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// One change of an updategram sync block: the table (E), the column values of its before block
+	/// (g) and of its after block (bjw), and whether the after block is marked isupsert (H). Only an
+	/// after block is an INSERT (an UPSERT when marked), only a before block a DELETE of the rows it
+	/// names, both an UPDATE of those rows to the after values; the values go as parameters.
+	/// </summary>
+	internal sealed class SyncItem
+	{
+		public string E = "";
+		public bool H;
+		public ValueList<NameValue> g = new ValueList<NameValue>();
+		public ValueList<NameValue> bjw = new ValueList<NameValue>();
+
+		public string GetQuery()
+		{
+			StringBuilder sql = new StringBuilder();
+			string table = Quote(E);
+			if (g.Count == 0)
+			{
+				sql.Append(H ? "UPSERT INTO " : "INSERT INTO ").Append(table).Append(" (");
+				for (int i = 0; i < bjw.Count; i++) sql.Append(i > 0 ? ", " : "").Append(Quote(bjw[i].Name));
+				sql.Append(") VALUES (");
+				for (int i = 0; i < bjw.Count; i++) sql.Append(i > 0 ? ", " : "").Append("@a").Append(i);
+				sql.Append(")");
+			}
+			else if (bjw.Count == 0)
+			{
+				sql.Append("DELETE FROM ").Append(table);
+				AppendWhere(sql);
+			}
+			else
+			{
+				sql.Append("UPDATE ").Append(table).Append(" SET ");
+				for (int i = 0; i < bjw.Count; i++) sql.Append(i > 0 ? ", " : "").Append(Quote(bjw[i].Name)).Append(" = @a").Append(i);
+				AppendWhere(sql);
+			}
+			return sql.ToString();
+		}
+
+		/// <summary>The values of the statement's parameters: the after values (@a0...), then the before values (@b0...).</summary>
+		public IEnumerable<NameValue> Parameters
+		{
+			get
+			{
+				List<NameValue> values = new List<NameValue>();
+				for (int i = 0; i < bjw.Count; i++) values.Add(new NameValue("@a" + i, bjw[i].Value));
+				for (int i = 0; i < g.Count; i++) values.Add(new NameValue("@b" + i, g[i].Value));
+				return values;
+			}
+		}
+
+		private void AppendWhere(StringBuilder sql)
+		{
+			sql.Append(" WHERE ");
+			for (int i = 0; i < g.Count; i++) sql.Append(i > 0 ? " AND " : "").Append(Quote(g[i].Name)).Append(" = @b").Append(i);
+		}
+
+		private static string Quote(string name)
+		{
+			return "[" + (name ?? "").Replace("]", "]]") + "]";
+		}
+	}
+
+	/// <summary>
+	/// Reads an XML text and reports it to its writer: an element's start (WriteDetail, with the
+	/// element's attributes readable through r, j and b), its text (WriteStart) and its end
+	/// (WriteEntry). U and KK give the line and column of the current node.
+	/// </summary>
+	internal sealed class ConfigReader
+	{
+		private readonly IJsonNameWriter writer;
+		private readonly List<KeyValuePair<string, string>> attributes = new List<KeyValuePair<string, string>>();
+		private readonly Dictionary<string, string> settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+		private int line;
+		private int column;
+
+		public ConfigReader(IJsonNameWriter writer, object owner)
+		{
+			this.writer = writer;
+		}
+
+		/// <summary>The line of the current node.</summary>
+		public int U { get { return line; } }
+
+		/// <summary>The column of the current node.</summary>
+		public int KK() { return column; }
+
+		/// <summary>Resets the reader.</summary>
+		public void Ke()
+		{
+			attributes.Clear();
+			settings.Clear();
+			line = column = 0;
+		}
+
+		/// <summary>Takes a name=value setting.</summary>
+		public void u(string setting)
+		{
+			int equals = setting.IndexOf('=');
+			if (equals > 0) settings[setting.Substring(0, equals).Trim()] = setting.Substring(equals + 1).Trim();
+		}
+
+		public int r() { return attributes.Count; }
+
+		public string j(int index) { return attributes[index].Key; }
+
+		public string b(int index) { return attributes[index].Value; }
+
+		/// <summary>Reads the XML text through.</summary>
+		public void Y(string text)
+		{
+			XmlReaderSettings readerSettings = new XmlReaderSettings();
+			readerSettings.DtdProcessing = DtdProcessing.Prohibit;
+			readerSettings.IgnoreWhitespace = false;
+			using (XmlReader reader = XmlReader.Create(new StringReader(text ?? ""), readerSettings))
+			{
+				IXmlLineInfo info = (IXmlLineInfo)reader;
+				while (reader.Read())
+				{
+					line = info.LineNumber;
+					column = info.LinePosition;
+					switch (reader.NodeType)
+					{
+						case XmlNodeType.Element:
+							string name = reader.Name;
+							bool empty = reader.IsEmptyElement;
+							attributes.Clear();
+							if (reader.MoveToFirstAttribute())
+							{
+								do attributes.Add(new KeyValuePair<string, string>(reader.Name, reader.Value)); while (reader.MoveToNextAttribute());
+								reader.MoveToElement();
+							}
+							writer.WriteDetail(reader.NamespaceURI, name, name, empty);
+							if (empty) writer.WriteEntry(reader.NamespaceURI, name, name, true);
+							break;
+						case XmlNodeType.EndElement:
+							writer.WriteEntry(reader.NamespaceURI, reader.Name, reader.Name, false);
+							break;
+						case XmlNodeType.Text:
+						case XmlNodeType.CDATA:
+							writer.WriteStart(reader.Value);
+							break;
+					}
+				}
+			}
+		}
+	}
+
+	internal static partial class StringHelper
+	{
+		/// <summary>A text with its XML character and entity references replaced by their characters.</summary>
+		public static string bE(string text) { return XmlTextParserExtensions.ResolveValue(null, text); }
+	}
+
+	internal static partial class TextHelper
+	{
+		/// <summary>The part of the text from start on.</summary>
+		public static string a(string text, int start) { return text.Substring(start); }
+	}
+
+	/// <summary>Makes the statement of a query text on a connection (as a command's statement is made).</summary>
+	internal sealed class StatementBuilder2
+	{
+		public StatementExecutor Build(SharePointConnection2 connection, int commandType, string commandText)
+		{
+			return connection.CreateProviderInfo().GetStatement(connection, commandType, commandText);
+		}
+	}
+
+	/// <summary>The queries running on the connections of the process, by id; one can be cancelled.</summary>
+	internal static class CacheManager
+	{
+		private static readonly Dictionary<string, StatementExecutor> running = new Dictionary<string, StatementExecutor>();
+
+		public static void Register(string queryId, StatementExecutor statement)
+		{
+			lock (running) running[queryId] = statement;
+		}
+
+		public static void Unregister(string queryId)
+		{
+			lock (running) running.Remove(queryId);
+		}
+
+		/// <summary>Stops the query of that id (its result is let go); an unknown id does nothing.</summary>
+		public static void CancelQuery(string queryId, bool wait)
+		{
+			StatementExecutor statement;
+			lock (running)
+			{
+				if (!running.TryGetValue(queryId, out statement)) return;
+				running.Remove(queryId);
+			}
+			statement.Dispose();
+		}
+	}
+
+	/// <summary>Names of the cache and temporary tables and of the aggregate functions.</summary>
+	internal static class SqlUtilities
+	{
+		private static readonly string[] aggregates = { "COUNT", "SUM", "AVG", "MIN", "MAX", "COUNT_DISTINCT", "GROUP_CONCAT" };
+
+		/// <summary>A table of the cache database ("name#cache" or in the CACHE schema).</summary>
+		public static bool IsCacheTable(string name)
+		{
+			return name != null && name.EndsWith("#Cache", StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>A temporary table ("name#TEMP").</summary>
+		public static bool IsTempTable(string name)
+		{
+			return name != null && name.EndsWith("#Temp", StringComparison.OrdinalIgnoreCase);
+		}
+
+		public static bool IsKnownAggragation(string functionName)
+		{
+			return functionName != null && Array.IndexOf(aggregates, functionName.ToUpperInvariant()) >= 0;
+		}
+	}
+
+	/// <summary>The input of an operation: its values by name.</summary>
+	internal class CommandArguments
+	{
+		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+		public void Set(string name, object value) { values[name] = value; }
+
+		public object GetObject(string name)
+		{
+			object value;
+			return values.TryGetValue(name, out value) ? value : null;
+		}
+
+		public string GetString(string name)
+		{
+			object value = GetObject(name);
+			return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+		}
+	}
+
+	/// <summary>The base of an operation a connection runs (its input is a CommandArguments).</summary>
+	internal abstract class ConnectionCommandBase
+	{
+	}
+
+	/// <summary>The events of a connection to a server (the failover connection keeps its last error).</summary>
+	internal interface IConnectionEvents
+	{
+		void OnConnected(int statusCode, string description);
+		void OnHeader(string field, int code, string value);
+		void OnDataIn(byte[] data, bool endOfLine);
+		void OnError(int errorCode, string description);
+		void OnDisconnected(int statusCode, string description);
+		void OnEnd();
+		void OnServerCertificate(byte[] certificate, string subject, string issuer, string status, bool[] accept);
+		void OnLog(string message);
+	}
+}
