@@ -8,9 +8,9 @@ using RequestParameters = SharePointProvider.RequestParameters;
 
 namespace GoogleSheets {
 	internal static partial class ConnectionHelpers {
-		/// <summary>The data-access chain of a connection: the key-filter layer over the connector's own access at its bottom.</summary>
+		/// <summary>The data-access chain of a connection: the key-filter layer over the connector's own access, the metadata tables at its bottom.</summary>
 		public static IDataAccess CreateDataAccess(IDataConnection connection, DataAccessOptions options, IDataAccess next) {
-			return new FilteredDataAccess(connection, new SheetsDataAccess(connection, next));
+			return new FilteredDataAccess(connection, new SheetsDataAccess(connection, next ?? new MetadataDataAccess(connection)));
 		}
 	}
 
@@ -86,6 +86,9 @@ namespace GoogleSheets {
 			string script = scripts.GetSchema(table + ".RSD");
 			if (script != null) {
 				result = ScriptColumns(table, script, "data");
+			} else if (next != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
+				// The metadata tables the connector has no script for are the next layer's.
+				return next.GetColumns(catalog, schema, table);
 			} else {
 				JsonWriter input = Input();
 				input.YT("table", table);
@@ -147,6 +150,8 @@ namespace GoogleSheets {
 			}
 			string table = query.GetStatement().GetTableName();
 			string tableScript = scripts.GetSchema(table + ".RSD");
+			if (tableScript == null && next != null && table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+				return next.ExecuteQuery(sqlQuery, parameters, behavior);
 			Criteria(query.GetStatement().GetCriteria(), input);
 			List<JsonWriter> rows;
 			if (tableScript != null) {
@@ -158,6 +163,7 @@ namespace GoogleSheets {
 				rows = RunStatement(query, input);
 			}
 			if (query.GetStatementType() != StatementType.SELECT) {
+				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
 				foreach (JsonWriter row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
 				return new RowCountResultSet(affected);

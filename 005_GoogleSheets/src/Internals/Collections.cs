@@ -84,6 +84,8 @@ namespace GoogleSheets {
 
 	/// <summary>An untyped list whose R gives the count.</summary>
 	public class ObjectList : ArrayList {
+		public ObjectList() { }
+		public ObjectList(int capacity) : base(capacity) { }
 		public int R() { return Count; }
 		/// <summary>Inserts a value at a place.</summary>
 		public void m(int index, object value) { Insert(index, value); }

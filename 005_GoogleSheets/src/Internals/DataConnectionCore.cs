@@ -14,7 +14,7 @@ namespace GoogleSheets {
 	/// ConnectorConfiguration builds, opening and closing it, the engine's metadata questions, the
 	/// log (Logfile, Verbosity and the connection's Log event) and the row limit of a trial.
 	/// </summary>
-	internal abstract class ConnectionHandle : IDataConnection {
+	internal abstract partial class ConnectionHandle : IDataConnection {
 		private Hashtable properties = new Hashtable();
 		private IDataAccess dataAccess;
 		private bool open;

@@ -181,7 +181,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>A value by name (null when absent), and setting one: the named forms of Hr and YT.</summary>
-		public object GetEntry(string name) { return Hr(name); }
+		public string GetEntry(string name) { return Hr(name); }
 		public void AddEntry(string name, string value) { YT(name, value); }
 
 		/// <summary>The value of a name as it is held (text, or a list of values).</summary>

@@ -170,6 +170,9 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>A kept table as a result set (its columns and rows).</summary>
+		public IResultSet Execute(string table) { return new RowResultSet(GetColumns(table), new System.Collections.Generic.List<JsonWriter>(p(table))); }
+
 		public ColumnInfo[] GetColumns(string table) {
 			lock (this) return table != null && columns.ContainsKey(table) ? columns.m(table) : null;
 		}

@@ -35,6 +35,6 @@ namespace GoogleSheets {
 
 		public int Count() { return rows.Count; }
 		public JsonWriter GetRow(int index) { return rows[index]; }
-		public JsonWriter[] GetRows() { return rows.ToArray(); }
+		public ExpressionList<JsonWriter> GetRows() { return new List<JsonWriter>(rows); }
 	}
 }

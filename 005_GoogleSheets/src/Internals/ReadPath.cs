@@ -58,6 +58,19 @@ namespace GoogleSheets {
 
 		public void Add(TableInfo table) { tables.Add(table); }
 		public TableInfo[] ToArray() { return tables.ToArray(); }
+		public int Count() { return tables.Count; }
+		public TableInfo GetTable(int index) { return tables[index]; }
+		/// <summary>Orders the tables by name.</summary>
+		public void Sort() { tables.Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
+		/// <summary>Keeps the tables whose SchemaName or TableName fits a LIKE pattern (kind 5), any case.</summary>
+		public void ApplyFilter(int kind, string pattern, string property) {
+			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex(ErrorContext.ToLikePattern(pattern), System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
+			tables.RemoveAll(delegate(TableInfo t) {
+				string value = ErrorContext.YP(property, "SchemaName") ? t.GetSchemaName() : t.GetTableName();
+				return value == null || !like.IsMatch(value);
+			});
+		}
+		public static implicit operator TableInfoList(TableInfo[] items) { return new TableInfoList(items); }
 	}
 
 	/// <summary>The result of a statement that gives no rows, only the count it changed (af).</summary>
@@ -84,6 +97,9 @@ namespace GoogleSheets {
 namespace GoogleSheets {
 	/// <summary>The parts of a table name written with dots (one to three parts, each maybe quoted).</summary>
 	internal static class ExpressionTest {
+		/// <summary>Whether an expression is a parameter (@name).</summary>
+		public static bool IsParameter(SqlExpression expression) { return SqlValueExpression.IsParameter(expression); }
+
 		public static string[] O(SqlTokenizer tokenizer) {
 			List<string> parts = new List<string>();
 			while (!tokenizer.EOF()) {

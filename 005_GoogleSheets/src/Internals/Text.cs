@@ -20,6 +20,8 @@ namespace GoogleSheets {
 		public char m(int index) { return text[index]; }
 		public void t(int length) { text.Length = length; }
 		public void F(int length) { text.Length = length; }
+		public int GetLength() { return text.Length; }
+		public DescriptionBuilder Append(string value) { text.Append(value); return this; }
 		public DescriptionBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
 		public override string ToString() { return text.ToString(); }
 	}

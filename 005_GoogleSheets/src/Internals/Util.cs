@@ -246,6 +246,29 @@ namespace GoogleSheets {
 		/// <summary>A new unique id (the request id of a request that must not run twice).</summary>
 		public static string t() { return Guid.NewGuid().ToString("N"); }
 
+		/// <summary>
+		/// Whether a name from a metadata query is a pattern ('%' as in LIKE) that must be matched on
+		/// the listing; else the name with one level of quoting ([name], "name", `name`) removed is
+		/// left in the builder.
+		/// </summary>
+		public static bool OneLevelUnwrap(string value, DescriptionBuilder builder) {
+			if (value == null) return false;
+			if (value.IndexOf('%') >= 0) return true;
+			if (builder != null) {
+				string name = value;
+				if (name.Length >= 2 && ((name[0] == '[' && name[name.Length - 1] == ']') || (name[0] == '"' && name[name.Length - 1] == '"') || (name[0] == '`' && name[name.Length - 1] == '`')))
+					name = name.Substring(1, name.Length - 2);
+				builder.t(0);
+				builder.bH(name);
+			}
+			return false;
+		}
+
+		/// <summary>A LIKE pattern ('%' any text, '_' one character) as a whole-text regular expression.</summary>
+		public static string ToLikePattern(string like) {
+			return "^" + System.Text.RegularExpressions.Regex.Escape(like ?? "").Replace("%", ".*").Replace("_", ".") + "$";
+		}
+
 		/// <summary>Refuses a required value that is missing.</summary>
 		public static void OV(string value, string message) {
 			if (string.IsNullOrEmpty(value)) throw new ApiException("500", message);
