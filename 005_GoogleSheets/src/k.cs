@@ -343,6 +343,8 @@ namespace GoogleSheets {
             optionBuilder.Config(EvdeFen.Sql.DbOptions.HiddenColumns, new string[] { "Spreadsheet" });
             optionBuilder.Config(EvdeFen.Sql.DbOptions.FlexibleSchema, true);
             optionBuilder.Config(EvdeFen.Sql.DbOptions.ExpandAsteriskColumn, true);
+            // The metadata cache reads this list of the kinds a table listing gives in full; none here.
+            optionBuilder.Config(EvdeFen.Sql.DbOptions.QueryFullMetadata, new string[0]);
 
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.OAUTH", typeof(OAuthOperation));
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.SELECT", typeof(SelectOperation));

@@ -45,6 +45,22 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>Connections of the same settings share the metadata cache: the second lists its tables without asking the service again.</summary>
+		[Fact]
+		public void ASecondConnectionOfTheSameSettingsListsTablesFromTheMetadataCache() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? Files :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				TableInfo[] first = Connect(server).GetTables(null, null, null);
+				int requests = server.Requests.Count;
+				TableInfo[] second = Connect(server).GetTables(null, null, null);
+
+				Assert.Equal(first.Select(t => t.GetTableName()), second.Select(t => t.GetTableName()));
+				Assert.Contains("Budget_Sheet1", second.Select(t => t.GetTableName()));
+				Assert.Equal(requests, server.Requests.Count);
+			}
+		}
+
 		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>

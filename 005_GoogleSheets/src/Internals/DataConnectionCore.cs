@@ -55,7 +55,7 @@ namespace GoogleSheets {
 			return names;
 		}
 
-		/// <summary>The data-access chain, made on first use (with the enhanced SQL layer unless SupportEnhancedSQL is false).</summary>
+		/// <summary>The data-access chain, made on first use (with the enhanced SQL layer unless SupportEnhancedSQL is false); its metadata is read through the metadata cache (Metadata).</summary>
 		public IDataAccess GetDataAccess() {
 			if (dataAccess == null)
 				dataAccess = ConnectorConfiguration.CreateDataAccess(this, xx("SupportEnhancedSQL", true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default);
@@ -99,6 +99,7 @@ namespace GoogleSheets {
 		public void Close() {
 			if (dataAccess != null && open) dataAccess.Disconnect();
 			dataAccess = null;
+			metadataAccess = null;
 			open = false;
 		}
 
@@ -114,11 +115,11 @@ namespace GoogleSheets {
 		public string GetCatalogName() { return "EvdeFen"; }
 		public string GetSchemaName() { return "GoogleSheets"; }
 
-		public TableInfo[] GetTables(string catalog, string schema, string table) { return GetDataAccess().GetTables(catalog, schema, table); }
-		public TableInfo[] GetViews(string catalog, string schema, string view) { return GetDataAccess().GetViews(catalog, schema, view); }
-		public ColumnInfo[] GetColumns(string catalog, string schema, string table) { return GetDataAccess().GetColumns(catalog, schema, table); }
-		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return GetDataAccess().GetProcedures(catalog, schema, procedure); }
-		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return GetDataAccess().GetProcedureParameters(catalog, schema, procedure); }
+		public TableInfo[] GetTables(string catalog, string schema, string table) { return Metadata().GetTables(catalog, schema, table); }
+		public TableInfo[] GetViews(string catalog, string schema, string view) { return Metadata().GetViews(catalog, schema, view); }
+		public ColumnInfo[] GetColumns(string catalog, string schema, string table) { return Metadata().GetColumns(catalog, schema, table); }
+		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return Metadata().GetProcedures(catalog, schema, procedure); }
+		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return Metadata().GetProcedureParameters(catalog, schema, procedure); }
 
 		public object GetDbOption(DbOptions option) { return ConnectorConfiguration.optionBuilder.GetConfigAsObject(option); }
 		public void RegisterFunction(EvdeFen.Sql.IFunction function) { FunctionRegistry.Register(function); }
