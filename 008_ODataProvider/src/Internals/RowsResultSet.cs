@@ -26,28 +26,43 @@ namespace ODataProvider
 		public int GetRowsAffected() { return -1; }
 		public void AddNextPageWatcher(INextPageWatcher watcher) { }
 
+		private static readonly string[] dateFormats = { "yyyy-MM-dd HH:mm:ss", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ssZ", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd" };
+
+		/// <summary>The value of the column as its data type.</summary>
 		public object GetValue(int colIndex)
 		{
 			if (colIndex < 0 || colIndex >= columns.Length) throw new IndexOutOfRangeException();
-			if (position < 0 || position >= rows.Length) throw new InvalidOperationException("There is no row to read.");
-			return rows[position].Dk(columns[colIndex].GetColumnName());
+			return GetValue(colIndex, columns[colIndex].GetDataType());
 		}
 
-		/// <summary>The value as the data type: numbers, booleans and dates parsed from the text (invariant), else the text.</summary>
+		/// <summary>The value as the data type: numbers, booleans and dates read from the text (invariant); a text that does not read as the type stays text.</summary>
 		public object GetValue(int colIndex, int dataType)
 		{
-			string text = (string)GetValue(colIndex);
+			if (colIndex < 0 || colIndex >= columns.Length) throw new IndexOutOfRangeException();
+			if (position < 0 || position >= rows.Length) throw new InvalidOperationException("There is no row to read.");
+			string text = rows[position].Dk(columns[colIndex].GetColumnName());
 			if (text == null) return null;
+			int i; long l; double d; decimal m; DateTime t;
 			switch (dataType)
 			{
 				case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.sh(text, false);
-				case ColumnInfo.DATA_TYPE_INTEGER: case ColumnInfo.DATA_TYPE_SMALLINT: case ColumnInfo.DATA_TYPE_TINYINT: return int.Parse(text, CultureInfo.InvariantCulture);
-				case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, CultureInfo.InvariantCulture);
-				case ColumnInfo.DATA_TYPE_DOUBLE: case ColumnInfo.DATA_TYPE_FLOAT: return double.Parse(text, CultureInfo.InvariantCulture);
-				case ColumnInfo.DATA_TYPE_DECIMAL: return decimal.Parse(text, NumberStyles.Float, CultureInfo.InvariantCulture);
-				case ColumnInfo.DATA_TYPE_DATE: case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture);
-				default: return text;
+				case ColumnInfo.DATA_TYPE_INTEGER: case ColumnInfo.DATA_TYPE_SMALLINT: case ColumnInfo.DATA_TYPE_TINYINT:
+					if (int.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out i)) return i;
+					break;
+				case ColumnInfo.DATA_TYPE_BIGINT:
+					if (long.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out l)) return l;
+					break;
+				case ColumnInfo.DATA_TYPE_DOUBLE: case ColumnInfo.DATA_TYPE_FLOAT:
+					if (double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out d)) return d;
+					break;
+				case ColumnInfo.DATA_TYPE_DECIMAL:
+					if (decimal.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out m)) return m;
+					break;
+				case ColumnInfo.DATA_TYPE_DATE: case ColumnInfo.DATA_TYPE_TIMESTAMP:
+					if (DateTime.TryParseExact(text, dateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, out t) || DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.None, out t)) return t;
+					break;
 			}
+			return text;
 		}
 	}
 }

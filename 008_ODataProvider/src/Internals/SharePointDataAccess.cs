@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Text.RegularExpressions;
 using EvdeFen.Sql;
 
 namespace ODataProvider
@@ -13,11 +15,16 @@ namespace ODataProvider
 	}
 
 	/// <summary>
-	/// The data access of a SharePoint site: the Lists view (GetListCollection of Lists.asmx) and
-	/// every list as a table (GetListItems with the CAML of the query's WHERE and ORDER BY).
+	/// The data access of a SharePoint site over its Lists.asmx service: the Lists view (its
+	/// columns as the LISTS.RSD script of the SOAP schema declares them, its rows from
+	/// GetListCollection) and every list as a table (its columns from GetList, its rows from
+	/// GetListItems with the CAML the query builder makes of the WHERE and ORDER BY). What the CAML
+	/// does not carry is filtered here; the select list picks the columns. The connection's URL,
+	/// User, Password, Auth Scheme, Timeout and proxy settings configure each request.
 	/// </summary>
 	internal sealed class SharePointDataAccess : ProxyIDataAccess
 	{
+		private const string ListsView = "Lists";
 		private readonly SharePointConnection2 connection;
 		private readonly DataAccessOptions options;
 
@@ -25,6 +32,296 @@ namespace ODataProvider
 		{
 			this.connection = connection;
 			this.options = options;
+		}
+
+		public override void Connect() { }
+		public override void Disconnect() { }
+		public override void Reset() { }
+
+		/// <summary>Reads the site's lists: the site answers with the credentials given.</summary>
+		public override void TestConnection()
+		{
+			ReadLists();
+		}
+
+		public override TableInfo[] GetTables(string catalog, string schema, string table)
+		{
+			List<TableInfo> tables = new List<TableInfo>();
+			foreach (string[] list in ReadLists())
+			{
+				if (table == null || StringHelper.sN(table, list[1])) tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), list[1], "TABLE", null, list[2], false, null));
+			}
+			return tables.ToArray();
+		}
+
+		public override TableInfo[] GetViews(string catalog, string schema, string view)
+		{
+			if (view != null && !StringHelper.sN(view, ListsView)) return new TableInfo[0];
+			return new TableInfo[] { new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), ListsView, "VIEW", null, "Lists the available lists in SharePoint.", false, null) };
+		}
+
+		public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
+		{
+			return StringHelper.sN(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
+		}
+
+		/// <summary>A SELECT on the Lists view or on a list; other statements are not run by this data access.</summary>
+		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
+		{
+			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
+			if (select == null || select.GetTable() == null)
+			{
+				throw ErrorFactory2.e("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
+			}
+			string table = ColumnInfoFactory.W(select.GetTable().GetName());
+			ColumnInfo[] columns;
+			List<BuilderState> rows;
+			if (StringHelper.sN(table, ListsView))
+			{
+				columns = ListsColumns();
+				rows = ListsRows();
+			}
+			else
+			{
+				ColumnResolver listColumns = ReadListColumns(table);
+				columns = listColumns.W();
+				rows = ListItemRows(table, select, listColumns);
+			}
+			if (select.GetCriteria() != null)
+			{
+				IFormula filter = Build(FormulaEvaluator.Create(connection, select, null, table, null, null), select.GetCriteria(), parameters);
+				rows = rows.FindAll(row => true.Equals(filter.Evaluate(row)));
+			}
+			return new RowsResultSet(Project(select, columns), rows.ToArray());
+		}
+
+		/// <summary>The columns the select list names (all for *), as the list's columns describe them.</summary>
+		private static ColumnInfo[] Project(SqlQueryStatement select, ColumnInfo[] columns)
+		{
+			List<ColumnInfo> picked = new List<ColumnInfo>();
+			foreach (SqlColumn column in select.GetColumns())
+			{
+				if (column.GetColumnName() == "*")
+				{
+					picked.AddRange(columns);
+					continue;
+				}
+				ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()));
+				if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				picked.Add(!column.HasAlias() ? found : ColumnInfo.CreateFrom(found, picked.Count, found.GetCatalogName(), found.GetSchemaName(), found.GetTableName(), found.GetTableName(),
+					found.GetColumnName(), column.GetAlias(), found.GetDataType(), found.GetBinaryDataType(), found.GetColumnSize(), found.GetPrecision(), found.GetScale(),
+					found.GetIsDbGenerated(), found.GetIsOwnedByDB(), found.GetIsHidden(), found.GetIsNullable(), found.GetIsReadonly(), found.GetIsKey(), found.GetIsAutoIncrement(), found.GetDescription(), found.GetReference()));
+			}
+			return picked.ToArray();
+		}
+
+		/// <summary>The WHERE as a formula on a row: comparisons of the row's columns with values (parameters bound).</summary>
+		private static IFormula Build(FormulaEvaluator root, SqlExpression expression, QueryParameterCollection parameters)
+		{
+			FormulaEvaluator node = FormulaEvaluator.CloneWithValue(root, expression);
+			if (expression is SqlCondition)
+			{
+				node.AddArgument(Build(root, ((SqlCondition)expression).GetLeft(), parameters));
+				node.AddArgument(Build(root, ((SqlCondition)expression).GetRight(), parameters));
+			}
+			else if (expression is SqlConditionNot)
+			{
+				node.AddArgument(Build(root, ((SqlConditionNot)expression).GetCondition(), parameters));
+			}
+			else if (expression is SqlCriteria)
+			{
+				node.AddArgument(Build(root, ((SqlCriteria)expression).GetLeft(), parameters));
+				node.AddArgument(((SqlCriteria)expression).GetRight() == null ? null : Build(root, ((SqlCriteria)expression).GetRight(), parameters));
+			}
+			else if (expression is SqlExpressionList)
+			{
+				foreach (SqlExpression item in ((SqlExpressionList)expression).GetExprList()) node.AddArgument(Build(root, item, parameters));
+			}
+			else if (SqlValueExpression.IsParameter(expression))
+			{
+				QueryParameter parameter = ColumnInfoProvider.u(parameters, ((SqlValueExpression)expression).GetParameterName());
+				if (parameter == null) throw ErrorFactory2.e("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
+				return FormulaEvaluator.CloneWithValue(root, parameter.GetOriginalValue());
+			}
+			else if (!(expression is SqlColumn))
+			{
+				SqlValue value = expression.Evaluate();
+				return FormulaEvaluator.CloneWithValue(root, value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null));
+			}
+			return node;
+		}
+
+		/// <summary>Sets up a client of the site with the connection's settings.</summary>
+		private T Configure<T>(T client) where T : SharePointSoapClient
+		{
+			SharePointSoapClient settings = client;
+			settings.SetSiteUrl(connection.GetConnectionProperty("URL"));
+			settings.SetMethodName(connection.GetConnectionProperty("User") ?? "");
+			settings.SetMethodNamespace(connection.GetConnectionProperty("Password") ?? "");
+			string edition = (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant();
+			if (edition == "sharepointonline" || edition == "online")
+			{
+				settings.SetState(7);
+			}
+			else
+			{
+				switch ((connection.GetConnectionProperty("AuthScheme") ?? "NTLM").ToLowerInvariant())
+				{
+					case "basic": settings.SetState(0); break;
+					case "digest": settings.SetState(1); break;
+					case "none": settings.SetState(3); break;
+					case "negotiate": settings.SetState(5); break;
+					case "forms": settings.SetState(6); break;
+					default: settings.SetState(4); break;
+				}
+			}
+			int timeout = connection.GetIntProperty("Timeout", 60);
+			if (timeout > 0) settings.bj(timeout);
+			string proxyServer = connection.GetConnectionProperty("ProxyServer");
+			if (!StringHelper.GD(proxyServer))
+			{
+				System.Net.WebProxy proxy = new System.Net.WebProxy(proxyServer, connection.GetIntProperty("ProxyPort", 80));
+				string proxyUser = connection.GetConnectionProperty("ProxyUser");
+				if (!StringHelper.GD(proxyUser)) proxy.Credentials = new System.Net.NetworkCredential(proxyUser, connection.GetConnectionProperty("ProxyPassword"));
+				settings.rN(proxy);
+			}
+			return client;
+		}
+
+		/// <summary>The lists of the site (GetListCollection): id, title, description, template, url, item count, created, modified.</summary>
+		private List<string[]> ReadLists()
+		{
+			ListReader reader = new ListReader();
+			ListService client = Configure(new ListService(reader, new object()));
+			client.SendMessage();
+			return reader.Lists;
+		}
+
+		private List<BuilderState> ListsRows()
+		{
+			List<BuilderState> rows = new List<BuilderState>();
+			foreach (string[] list in ReadLists())
+			{
+				BuilderState row = new BuilderState();
+				row.AI("ID", list[0]);
+				row.AI("Title", list[1]);
+				row.AI("Description", list[2]);
+				row.AI("BaseTemplate", list[3]);
+				row.AI("Url", list[4]);
+				row.AI("ItemCount", list[5]);
+				row.AI("Created", list[6]);
+				row.AI("Item_Modified", list[7]);
+				rows.Add(row);
+			}
+			return rows;
+		}
+
+		/// <summary>The columns of the Lists view as its script in the SOAP schema declares them (name, type, key, description).</summary>
+		private static ColumnInfo[] ListsColumns()
+		{
+			string script = SharePointCatalog.ForCatalog("SOAP").GetScript("LISTS.RSD");
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (Match attr in Regex.Matches(script ?? "", "<attr\\s+name=\"([^\"]+)\"\\s+xs:type=\"([^\"]+)\"[^>]*?(key=\"true\")?[^>]*?desc=\"([^\"]*)\""))
+			{
+				string name = attr.Groups[1].Value;
+				columns.Add(ColumnInfoFactory.o("", "SOAP", ListsView, name, "2000", columns.Count, attr.Groups[2].Value, attr.Groups[3].Success, true, "", attr.Groups[4].Value, "", "", false, null, false));
+			}
+			return columns.ToArray();
+		}
+
+		/// <summary>
+		/// The columns of a list (GetList): named by their display names (by their internal names when
+		/// UseDisplayNames is false), each keeping its internal name and SharePoint type for the CAML.
+		/// </summary>
+		private ColumnResolver ReadListColumns(string listName)
+		{
+			ListReader reader = new ListReader();
+			ListService client = Configure(new ListService(reader, new object()));
+			client.SetMethodName(listName);
+			bool displayNames = connection.GetBoolProperty("UseDisplayNames", true);
+			ColumnResolver columns = new ColumnResolver();
+			foreach (string[] field in reader.Fields)
+			{
+				string type = field[0], internalName = field[1];
+				string name = displayNames && !StringHelper.GD(field[2]) ? field[2] : internalName;
+				if (columns.FindIndex(null, name) >= 0) continue;
+				SharePointProvider.RequestParameters extra = new SharePointProvider.RequestParameters();
+				extra.Add("internalcolumnname", internalName);
+				extra.Add("other:datasourcedatatype", type);
+				int dataType = DataTypeOf(type);
+				bool isKey = StringHelper.sN(internalName, "ID");
+				columns.Y(new ColumnInfo(columns.e(), name, connection.GetCatalogName(), connection.GetSchemaName(), listName, name, dataType, dataType == ColumnInfo.DATA_TYPE_VARCHAR ? 2000 : 0, 0, 0, type,
+					false, false, false, !isKey && field[3] != "True", isKey, isKey, isKey, "", "", extra));
+			}
+			return columns;
+		}
+
+		private static int DataTypeOf(string sharePointType)
+		{
+			switch ((sharePointType ?? "").ToLowerInvariant())
+			{
+				case "counter": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;
+				case "number": case "currency": return ColumnInfo.DATA_TYPE_DOUBLE;
+				case "datetime": return ColumnInfo.DATA_TYPE_TIMESTAMP;
+				case "boolean": return ColumnInfo.DATA_TYPE_BOOLEAN;
+				default: return ColumnInfo.DATA_TYPE_VARCHAR;
+			}
+		}
+
+		/// <summary>The items of a list (GetListItems with the CAML of the WHERE and ORDER BY), each column's value from its ows_ field.</summary>
+		private List<BuilderState> ListItemRows(string listName, SqlQueryStatement select, ColumnResolver columns)
+		{
+			string version = (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant() == "sharepointonline" ? "sharepointonline" : "sharepoint2013";
+			string caml = new CamlQueryBuilder().BuildViewQuery("CAMLQuery", select, columns, version, false, true);
+			ItemReader reader = new ItemReader();
+			ListItemsClient client = Configure(new ListItemsClient(reader, new object()));
+			client.SetListName(listName);
+			client.SetQuery(caml);
+			client.GetListItems();
+			List<BuilderState> rows = new List<BuilderState>();
+			ColumnInfo[] infos = columns.W();
+			for (int i = 0; i < reader.Count; i++)
+			{
+				BuilderState row = new BuilderState();
+				foreach (ColumnInfo info in infos)
+				{
+					string value = client.FindMatchingValue(i, "ows_" + info.GetExtraInfo("internalcolumnname"));
+					row.AI(info.GetColumnName(), StringHelper.GD(value) ? null : value);
+				}
+				rows.Add(row);
+			}
+			return rows;
+		}
+
+		/// <summary>Takes the lists and the fields of a list the list service reads.</summary>
+		private sealed class ListReader : ListCallback
+		{
+			public readonly List<string[]> Lists = new List<string[]>();
+			public readonly List<string[]> Fields = new List<string[]>();
+
+			public void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
+			{
+				Lists.Add(new[] { id, title, description, serverTemplate.ToString(), defaultViewUrl, itemCount.ToString(), created, modified });
+			}
+
+			public void xM(string type, string name, string displayName, bool required, string columnName)
+			{
+				Fields.Add(new[] { type, name, displayName, required ? "True" : "False" });
+			}
+
+			public void xM(string name, string displayName, string type, string description) { }
+			public void ID(string title, string url) { }
+			public void Iv(int code, string message) { }
+		}
+
+		/// <summary>Counts the items the list item client reads.</summary>
+		private sealed class ItemReader : ListCallbackTarget
+		{
+			public int Count;
+
+			public void MQ(string fileName) { }
+			public void xk(int row, string id, string title, string created) { Count++; }
+			public void IH(int code, string message) { }
 		}
 	}
 }

@@ -411,3 +411,12 @@ namespace ODataProvider
 		public static bool ContainsKey<TKey, TValue>(this StringDictionary<TKey, TValue> map, object key) { return key is TKey && map.ContainsKey((TKey)key); }
 	}
 }
+
+namespace ODataProvider
+{
+	internal static class StringDictionaryCountExtensions
+	{
+		/// <summary>The number of entries.</summary>
+		public static int q<TKey, TValue>(this StringDictionary<TKey, TValue> map) { return map.Count; }
+	}
+}

@@ -1,0 +1,106 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Data;
+using System.Data.CData.SharePoint;
+using EvdeFen.Sql;
+using ODataProvider;
+using Xunit;
+
+namespace SharePoint.Tests
+{
+    /// <summary>
+    /// The add-in's queries through the public classes: they stop at the licence check; behind it,
+    /// the statement the command makes runs on the data connection the public connection made from
+    /// the add-in's connection string, and its rows come back through the public data reader.
+    /// </summary>
+    public class PublicClassTests
+    {
+        private static string AddInConnectionString(LocalSharePointServer server)
+        {
+            return "User=ann;Password=pw;Auth Scheme=NTLM;URL=" + server.Url + ";Share Point Edition=SharePoint On-Premise;";
+        }
+
+        private static LocalSharePointServer TasksServer()
+        {
+            LocalSharePointServer server = new LocalSharePointServer();
+            server.Lists["Tasks"] = new List<Dictionary<string, string>> {
+                new Dictionary<string, string> { { "ID", "1" }, { "Title", "Write" }, { "PercentComplete", "0.5" }, { "Created", "2024-01-01 10:00:00" } },
+                new Dictionary<string, string> { { "ID", "2" }, { "Title", "Write" }, { "PercentComplete", "0.9" }, { "Created", "2024-01-02 10:00:00" } },
+                new Dictionary<string, string> { { "ID", "3" }, { "Title", "Read" }, { "PercentComplete", "0.9" }, { "Created", "2024-01-03 10:00:00" } } };
+            server.Fields["Tasks"] = new List<Dictionary<string, string>> {
+                new Dictionary<string, string> { { "Name", "ID" }, { "DisplayName", "ID" }, { "Type", "Counter" } },
+                new Dictionary<string, string> { { "Name", "Title" }, { "DisplayName", "Title" }, { "Type", "Text" }, { "Required", "TRUE" } },
+                new Dictionary<string, string> { { "Name", "PercentComplete" }, { "DisplayName", "% Complete" }, { "Type", "Number" } },
+                new Dictionary<string, string> { { "Name", "Created" }, { "DisplayName", "Created" }, { "Type", "DateTime" } } };
+            server.Lists["Contacts"] = new List<Dictionary<string, string>>();
+            return server;
+        }
+
+        /// <summary>Runs the text as the command would, on the data connection the public connection opened, and reads it with the public reader.</summary>
+        private static SharePointDataReader Run(SharePointConnection connection, string sql)
+        {
+            connection.Open();
+            SharePointConnection2 data = connection.GetConnectionSettings();
+            StatementExecutor statement = data.CreateProviderInfo().GetStatement(data, (int)CommandType.Text, sql);
+            SharePointDataReader reader = new SharePointDataReader(statement.Execute(new QueryParameterCollection()), "Tasks", 0);
+            reader.Open();
+            return reader;
+        }
+
+        [Fact]
+        public void TheAddInsQueriesStopAtTheLicenceCheck()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                connection.RuntimeLicense = "YOUR_RUNTIME_LICENSE";
+                SharePointCommand lists = new SharePointCommand("SELECT * FROM Lists", connection);
+                Assert.Throws<LicenseException>(() => lists.ExecuteReader());
+                SharePointCommand items = new SharePointCommand("SELECT * FROM [Tasks]", connection);
+                items.CommandType = CommandType.Text;
+                Assert.Throws<LicenseException>(() => new SharePointDataAdapter(items).Fill(new DataTable()));
+                Assert.Empty(server.Requests);
+            }
+        }
+
+        [Fact]
+        public void SelectFromListsSendsGetListCollectionAndReadsTheLists()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            using (SharePointDataReader reader = Run(connection, "SELECT * FROM Lists"))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal("Tasks", reader["Title"]);
+                Assert.Equal(3, reader["ItemCount"]);
+                Assert.Equal(new DateTime(2024, 1, 1, 10, 0, 0), reader["Created"]);
+                Assert.True(reader.Read());
+                Assert.Equal("Contacts", reader["Title"]);
+                Assert.False(reader.Read());
+                LocalSharePointServer.Request request = Assert.Single(server.Requests);
+                Assert.Equal("/sites/test/_vti_bin/Lists.asmx", request.Path);
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/GetListCollection", request.SoapAction);
+            }
+        }
+
+        [Fact]
+        public void SelectOnAListSendsTheCamlOfItsWhereAndFiltersWhatTheCamlCannotCarry()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            using (SharePointDataReader reader = Run(connection, "SELECT ID, [% Complete] AS Done FROM [Tasks] WHERE [% Complete] > 0.6 AND Title LIKE '%te'"))
+            {
+                Assert.Equal(2, server.Requests.Count);
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/GetList", server.Requests[0].SoapAction);
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/GetListItems", server.Requests[1].SoapAction);
+                Assert.Contains("<query><Query><Where><Gt><FieldRef Name='PercentComplete'/><Value Type='number'>0.6</Value></Gt></Where></Query></query>", server.Requests[1].Body);
+                Assert.Equal(new[] { "ID", "Done" }, new[] { reader.GetName(0), reader.GetName(1) });
+                Assert.True(reader.Read());
+                Assert.Equal(2, reader["ID"]);
+                Assert.Equal(0.9, reader["Done"]);
+                Assert.False(reader.Read());
+            }
+        }
+    }
+}
