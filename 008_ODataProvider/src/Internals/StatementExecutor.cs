@@ -198,9 +198,22 @@ namespace ODataProvider
 			return executor;
 		}
 
-		/// <summary>The operation of a statement kind.</summary>
+		/// <summary>The operation of a statement kind: the write, DDL, updategram, KILL and RESET operations; the data access chain for the rest.</summary>
 		protected virtual StatementExecutor Create(SqlParser parsed)
 		{
+			switch (parsed.GetStatementType())
+			{
+				case StatementType.INSERT: return new NP();
+				case StatementType.UPDATE: return new DataCommand();
+				case StatementType.DELETE: return new DeleteCommand2();
+				case StatementType.UPSERT: return new UpsertCommand();
+				case StatementType.CREATE: return new CreateTableCommand();
+				case StatementType.DROP: return new DropTableCommand();
+				case StatementType.ALTERTABLE: return new AlterTableCommand();
+				case StatementType.XML: return new UpdategramExecutor();
+				case StatementType.KILL: return new KillStatementOperation();
+				case StatementType.RESET: return new ResetStatementOperation();
+			}
 			return new StatementExecutor();
 		}
 	}
