@@ -236,6 +236,27 @@ namespace EvdeFen.Sql.Tests
         }
 
         [Fact]
+        public void MySqlDialectReadsBackslashEscapesAndDoubleQuotedStrings()
+        {
+            // MySQL text as part 006 sends it: 'It\'s', "x\\y" and `quoted` names.
+            SqlParser parser = SqlParser.Parse("INSERT INTO t (a, b, c) VALUES ('It\\'s', \"x\\\\y\\n\", `d`)", new MySQLDialect());
+            Assert.Null(parser.failedParseException);
+            SqlCollection<SqlColumn> values = parser.GetStatement().GetColumns();
+            Assert.Equal("It's", values.Get(0).EvaluateValue().GetValueAsString(null));
+            Assert.Equal("x\\y\n", values.Get(1).EvaluateValue().GetValueAsString(null));
+            Assert.Equal("INSERT INTO `t` (`a`, `b`, `c`) VALUES ('It''s', 'x\\\\y\n', `d`)", SqlBuilder.CreateBuilder("MySQL").Build(parser.GetStatement()));
+
+            // The statement's own parameters are found past an escaped quote (006 binds them by these tokens).
+            SqlTokenizer tokens = new SqlTokenizer("'a\\'?' ?", new MySQLDialect());
+            Assert.Equal("a'?", tokens.NextToken().Value);
+            Assert.True(tokens.NextToken().IsParameter());
+
+            // Without the dialect a backslash is plain text and "..." names a column.
+            SqlParser plain = ParseOk("SELECT * FROM t WHERE p = 'C:\\' AND b = \"x\"");
+            Assert.Equal("SELECT * FROM `t` WHERE `p` = 'C:\\' AND `b` = `x`", SqlBuilder.CreateBuilder("MySQL").Build(plain.GetStatement()));
+        }
+
+        [Fact]
         public void CrossApplyDeclaresTheColumnsOfItsFunction()
         {
             string sql = "SELECT p.Id, j.Name FROM Posts p CROSS APPLY JSONTABLE(p.Data, '$.items') WITH (Name varchar(50) '$.name', Likes int '$.likes') AS j";

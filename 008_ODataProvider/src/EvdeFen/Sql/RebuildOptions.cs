@@ -11,7 +11,7 @@ namespace EvdeFen.Sql
     {
         public static readonly RebuildOptions Default = new RebuildOptions("[{0}]", "@", true, false, true, false, false);
         public static readonly RebuildOptions SQLite = new RebuildOptions("[{0}]", "@", true, false, true, false, false);
-        public static readonly RebuildOptions MySQL = new RebuildOptions("`{0}`", "@", true, false, true, false, false) { _autoIncrement = "AUTO_INCREMENT" };
+        public static readonly RebuildOptions MySQL = new RebuildOptions("`{0}`", "@", true, false, true, false, false) { _autoIncrement = "AUTO_INCREMENT", _backslashEscapes = true };
 
         private string _identifierPattern;
         private string _paraNamePattern;
@@ -21,6 +21,7 @@ namespace EvdeFen.Sql
         private bool _storesUpperCaseIdentifiers;
         private bool _storesLowercaseIdentifiers;
         private string _autoIncrement = "AUTOINCREMENT";
+        private bool _backslashEscapes;
 
         public RebuildOptions(string identifierPattern, string paraNamePattern, bool useLimit, bool useTop, bool useOffset, bool storesUpperCaseIdentifiers, bool storesLowercaseIdentifiers)
         {
@@ -64,6 +65,12 @@ namespace EvdeFen.Sql
         public string GetAutoIncrementKeyword()
         {
             return _autoIncrement;
+        }
+
+        /// <summary>True for MySQL, which reads a backslash in a string as an escape.</summary>
+        internal bool GetBackslashEscapes()
+        {
+            return _backslashEscapes;
         }
 
         public string GetParaNamePattern()

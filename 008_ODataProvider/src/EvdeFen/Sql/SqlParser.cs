@@ -37,7 +37,7 @@ namespace EvdeFen.Sql
         {
             try
             {
-                SqlStatementReader reader = new SqlStatementReader(new SqlTokenizer(sql), dialect);
+                SqlStatementReader reader = new SqlStatementReader(new SqlTokenizer(sql, dialect), dialect);
                 StatementType type;
                 SqlStatement statement = reader.ReadStatement(out type);
                 if (type == StatementType.UNKNOWN)

@@ -8,6 +8,7 @@ namespace EvdeFen.Sql
     {
         private readonly IDialect _dialect;
         private RebuildOptions _options = RebuildOptions.Default;
+        private bool _readAsMySql;
 
         public SqlRebuilder(IDialect dialect)
         {
@@ -36,7 +37,10 @@ namespace EvdeFen.Sql
                     return text;
             }
             StringBuilder sb = new StringBuilder();
+            // Strings read under MySQL's rules hold their escapes decoded; MySQL gets them escaped again.
+            _readAsMySql = statement.GetDialectProcessor() is MySQLDialect;
             WriteStatement(sb, statement);
+            _readAsMySql = false;
             return sb.ToString();
         }
 
@@ -775,7 +779,10 @@ namespace EvdeFen.Sql
                     sb.Append(v.GetValueAsString());
                     break;
                 default:
-                    sb.Append('\'').Append((v.GetValueAsString() ?? "").Replace("'", "''")).Append('\'');
+                    string text = v.GetValueAsString() ?? "";
+                    if (_readAsMySql && _options.GetBackslashEscapes())
+                        text = text.Replace("\\", "\\\\");
+                    sb.Append('\'').Append(text.Replace("'", "''")).Append('\'');
                     break;
             }
         }

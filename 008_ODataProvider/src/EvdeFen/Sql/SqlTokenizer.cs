@@ -7,7 +7,8 @@ namespace EvdeFen.Sql
     /// <summary>
     /// Splits statement text into tokens: words and keywords, [bracketed], "double" and `back`
     /// quoted identifiers, 'string' literals, numbers, @name, :name and ? parameters, operators
-    /// and punctuation. Comments (-- and /* */) are skipped.
+    /// and punctuation. Comments (-- and /* */) are skipped. Read for the MySQL dialect, "double"
+    /// quoted runs are strings too and a backslash in a string escapes the next character.
     /// </summary>
     public class SqlTokenizer
     {
@@ -28,10 +29,17 @@ namespace EvdeFen.Sql
         private int _lastEnd;
         private SqlToken _peeked;
         private int _peekedEnd;
+        private readonly bool _mySql;
 
         public SqlTokenizer(string text)
         {
             _text = text ?? "";
+        }
+
+        /// <summary>Reads the text as the dialect writes it (MySQL's strings; others as the plain tokenizer).</summary>
+        public SqlTokenizer(string text, IDialect dialect) : this(text)
+        {
+            _mySql = dialect is MySQLDialect;
         }
 
         public string GetText()
@@ -199,6 +207,8 @@ namespace EvdeFen.Sql
             }
             if (c == '[')
                 return new SqlToken(TokenKind.Identifier, ReadQuoted('[', ']'), true, start);
+            if (c == '"' && _mySql)
+                return new SqlToken(TokenKind.Str, ReadQuoted('"', '"'), true, start);
             if (c == '"')
                 return new SqlToken(TokenKind.Identifier, ReadQuoted('"', '"'), true, start);
             if (c == '`')
@@ -299,11 +309,17 @@ namespace EvdeFen.Sql
             int start = _pos;
             _pos++;
             StringBuilder sb = new StringBuilder();
+            bool escapes = _mySql && (open == '\'' || open == '"');
             while (true)
             {
                 if (_pos >= _text.Length)
                     throw new SqlParseException("Unterminated quoted text.", _text, start);
                 char c = _text[_pos++];
+                if (c == '\\' && escapes && _pos < _text.Length)
+                {
+                    sb.Append(Unescape(_text[_pos++]));
+                    continue;
+                }
                 if (c == close)
                 {
                     if (_pos < _text.Length && _text[_pos] == close)
@@ -315,6 +331,24 @@ namespace EvdeFen.Sql
                     return sb.ToString();
                 }
                 sb.Append(c);
+            }
+        }
+
+        /// <summary>A MySQL escape: \0 \b \n \r \t \Z stand for control characters, \% and \_ keep
+        /// their backslash (LIKE reads them), any other character stands for itself.</summary>
+        private static string Unescape(char c)
+        {
+            switch (c)
+            {
+                case '0': return "\0";
+                case 'b': return "\b";
+                case 'n': return "\n";
+                case 'r': return "\r";
+                case 't': return "\t";
+                case 'Z': return "\x1A";
+                case '%':
+                case '_': return "\\" + c;
+                default: return c.ToString();
             }
         }
     }
