@@ -28,6 +28,16 @@ namespace ODataProvider
 			return list;
 		}
 
+		private bool qualifiedNames;
+
+		/// <summary>Whether the values of joined tables stand under "table.column" (lower case) rather than "table_column".</summary>
+		public bool UsesQualifiedNames() { return this.qualifiedNames; }
+
+		public void SetQualifiedNames(bool value) { this.qualifiedNames = value; }
+
+		/// <summary>The (first) value under the name, or null.</summary>
+		public string GetValue(string name) { return this.Dk(name); }
+
 		/// <summary>The (first) value under the name, or null.</summary>
 		public string Dk(string name)
 		{

@@ -81,6 +81,12 @@ namespace ODataProvider
 			return formula == null ? null : GetRegisteredFunction(formula.GetColumnName(), 0);
 		}
 
+		/// <summary>The function of a formula as the resolver (of the connection or the statement) finds it; none without a resolver.</summary>
+		public static IFunction ResolveFunction(IFunctionResolver resolver, object context, string tableName, SqlStatement statement, SqlFormulaColumn formula, string resolverName)
+		{
+			return resolver == null ? null : resolver.ResolveFunction(formula);
+		}
+
 		public bool IsServerSideFunction(string tableName, SqlFormulaColumn formula)
 		{
 			IFunction function = ResolveFunction(formula);

@@ -87,3 +87,38 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	internal static partial class ConnectionExtensions2
+	{
+		/// <summary>The value formats under the connection culture (GetPrimaryCache, as the formula code calls it).</summary>
+		public static EvaluationOptions GetPrimaryOptions(this ConnectionBase connection) { return connection.GetPrimaryCache(); }
+
+		/// <summary>The value formats under the invariant culture (GetSecondaryCache, as the formula code calls it).</summary>
+		public static EvaluationOptions GetSecondaryOptions(this ConnectionBase connection) { return connection.GetSecondaryCache(); }
+
+		/// <summary>What function resolution is given besides the resolver: the connection.</summary>
+		public static object GetFunctionContext(this ConnectionBase connection) { return connection; }
+	}
+
+	/// <summary>A function evaluated on the client that is given the formula node and the row before its arguments.</summary>
+	internal abstract class ClientSideFunction : EvdeFen.Sql.IFunction
+	{
+		public abstract string GetName();
+		public abstract int GetReturnDataType();
+		public abstract int GetMinArgs();
+		public abstract int GetMaxArgs();
+		public virtual bool IsAggregateFunction() { return false; }
+		public virtual bool IsServerSideFunction() { return false; }
+		public virtual bool IsEvaluatedOnServer() { return false; }
+		public virtual EvdeFen.Sql.IFunctionArg Prepare(EvdeFen.Sql.IFunctionArg[] args) { return null; }
+		public abstract object Evaluate(object[] values);
+	}
+
+	internal static class ValueListSizeExtensions
+	{
+		/// <summary>The number of entries.</summary>
+		public static int Size<T>(this ValueList<T> list) { return list.Count; }
+	}
+}

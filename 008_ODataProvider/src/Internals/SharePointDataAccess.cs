@@ -89,8 +89,8 @@ namespace ODataProvider
 			}
 			if (select.GetCriteria() != null)
 			{
-				IFormula filter = Build(FormulaEvaluator.Create(connection, select, null, table, null, null), select.GetCriteria(), parameters);
-				rows = rows.FindAll(row => true.Equals(filter.Evaluate(row)));
+				SqlExpression criteria = select.GetCriteria();
+				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			return new RowsResultSet(Project(select, columns), rows.ToArray());
 		}
@@ -115,40 +115,41 @@ namespace ODataProvider
 			return picked.ToArray();
 		}
 
-		/// <summary>The WHERE as a formula on a row: comparisons of the row's columns with values (parameters bound).</summary>
-		private static IFormula Build(FormulaEvaluator root, SqlExpression expression, QueryParameterCollection parameters)
+		private static readonly ComparisonHelper comparer = new ComparisonHelper();
+
+		/// <summary>The value of a WHERE expression on a row: conditions, comparisons, the row's columns, values and bound parameters.</summary>
+		private static object Evaluate(SqlExpression expression, BuilderState row, QueryParameterCollection parameters)
 		{
-			FormulaEvaluator node = FormulaEvaluator.CloneWithValue(root, expression);
+			if (expression == null) return null;
 			if (expression is SqlCondition)
 			{
-				node.AddArgument(Build(root, ((SqlCondition)expression).GetLeft(), parameters));
-				node.AddArgument(Build(root, ((SqlCondition)expression).GetRight(), parameters));
+				SqlCondition condition = (SqlCondition)expression;
+				bool left = true.Equals(Evaluate(condition.GetLeft(), row, parameters));
+				if (condition.GetLogicOp() == SqlLogicalOperator.Or) return left || true.Equals(Evaluate(condition.GetRight(), row, parameters));
+				return left && true.Equals(Evaluate(condition.GetRight(), row, parameters));
 			}
-			else if (expression is SqlConditionNot)
+			if (expression is SqlConditionNot) return !true.Equals(Evaluate(((SqlConditionNot)expression).GetCondition(), row, parameters));
+			if (expression is SqlCriteria)
 			{
-				node.AddArgument(Build(root, ((SqlConditionNot)expression).GetCondition(), parameters));
+				SqlCriteria criteria = (SqlCriteria)expression;
+				return comparer.Compare(Evaluate(criteria.GetLeft(), row, parameters), Evaluate(criteria.GetRight(), row, parameters), criteria.GetOperator());
 			}
-			else if (expression is SqlCriteria)
+			if (expression is SqlColumn) return row.Dk(((SqlColumn)expression).GetColumnName());
+			if (expression is SqlExpressionList)
 			{
-				node.AddArgument(Build(root, ((SqlCriteria)expression).GetLeft(), parameters));
-				node.AddArgument(((SqlCriteria)expression).GetRight() == null ? null : Build(root, ((SqlCriteria)expression).GetRight(), parameters));
+				SqlExpression[] items = ((SqlExpressionList)expression).GetExprList();
+				object[] values = new object[items.Length];
+				for (int i = 0; i < items.Length; i++) values[i] = Evaluate(items[i], row, parameters);
+				return values;
 			}
-			else if (expression is SqlExpressionList)
-			{
-				foreach (SqlExpression item in ((SqlExpressionList)expression).GetExprList()) node.AddArgument(Build(root, item, parameters));
-			}
-			else if (SqlValueExpression.IsParameter(expression))
+			if (SqlValueExpression.IsParameter(expression))
 			{
 				QueryParameter parameter = ColumnInfoProvider.u(parameters, ((SqlValueExpression)expression).GetParameterName());
 				if (parameter == null) throw ErrorFactory2.e("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
-				return FormulaEvaluator.CloneWithValue(root, parameter.GetOriginalValue());
+				return parameter.GetOriginalValue();
 			}
-			else if (!(expression is SqlColumn))
-			{
-				SqlValue value = expression.Evaluate();
-				return FormulaEvaluator.CloneWithValue(root, value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null));
-			}
-			return node;
+			SqlValue value = expression.Evaluate();
+			return value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null);
 		}
 
 		/// <summary>Sets up a client of the site with the connection's settings.</summary>

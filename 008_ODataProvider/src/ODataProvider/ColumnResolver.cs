@@ -35,6 +35,32 @@ namespace ODataProvider
 			return -1;
 		}
 
+		/// <summary>The index of the column of the table alias (any table when null) with the name or alias, -1 when there is none.</summary>
+		public int FindColumnIndex(string tableAlias, string name, string alias)
+		{
+			for (int i = 0; i < this.g.Count; i++)
+			{
+				ColumnInfo column = this.g[i];
+				if (!string.IsNullOrEmpty(tableAlias) && !string.Equals(column.GetTableAlias() ?? column.GetTableName(), tableAlias, StringComparison.OrdinalIgnoreCase)) continue;
+				if (string.Equals(column.GetColumnName(), name, StringComparison.OrdinalIgnoreCase)
+					|| (!string.IsNullOrEmpty(alias) && string.Equals(column.GetColumnAlias(), alias, StringComparison.OrdinalIgnoreCase)))
+				{
+					return i;
+				}
+			}
+			return -1;
+		}
+
+		/// <summary>Whether the table alias (any table when null) has a column of the name.</summary>
+		public bool HasColumn(string tableAlias, string name) { return this.FindColumnIndex(tableAlias, name, null) >= 0; }
+
+		/// <summary>An extra property of the column of the name (internalcolumnname, ...), or null.</summary>
+		public string GetColumnProperty(string name, string property)
+		{
+			ColumnInfo column = this.h(name);
+			return column == null ? null : column.GetExtraInfo(property);
+		}
+
 		/// <summary>Whether a column has the name or alias.</summary>
 		public bool b(string name, string alias) { return this.W(name, alias) >= 0; }
 
