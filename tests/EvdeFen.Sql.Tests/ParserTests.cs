@@ -38,6 +38,9 @@ namespace EvdeFen.Sql.Tests
             SqlCriteria first = Assert.IsType<SqlCriteria>(or.GetLeft());
             Assert.Equal(ComparisonType.EQUAL, first.GetOperator());
             Assert.Equal("a", first.GetResolvedLeftName());
+            // The metadata tables find the value a WHERE gives a column by the column's name in any case.
+            Assert.True(((SqlColumn)first.GetLeft()).Equals("A"));
+            Assert.False(((SqlColumn)first.GetLeft()).Equals("b"));
             Assert.Equal("1", first.GetRight().Evaluate().GetValueAsString(null));
             Assert.Equal(SqlLogicalOperator.And, Assert.IsType<SqlCondition>(or.GetRight()).GetLogicOp());
             Assert.Equal(

@@ -27,6 +27,12 @@ namespace EvdeFen.Sql
             return columnName;
         }
 
+        /// <summary>True when the column has this name, ignoring case (the metadata tables find a WHERE's value for a column by it).</summary>
+        public bool Equals(string name)
+        {
+            return name != null && string.Equals(columnName, name, StringComparison.OrdinalIgnoreCase);
+        }
+
         /// <summary>The alias, or the column name when the column has none.</summary>
         public string GetAlias()
         {
