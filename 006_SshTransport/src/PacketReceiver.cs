@@ -100,7 +100,7 @@ namespace SshTransport
 				{
 					this.paused = false;
 				}
-				else
+				else if (this.packets == null || this.packets.U() == 0)
 				{
 					SecurityHelpers.iL(this.syncRoot, this.timeout);
 				}

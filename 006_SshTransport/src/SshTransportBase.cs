@@ -2421,7 +2421,7 @@ namespace SshTransport
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
-						if (macParts.Length >= 3 && !macParts[2].Equals("256"))
+						if (macParts.Length < 3)
 						{
 							macAlgorithm = "hmacsha256";
 						}
@@ -2629,7 +2629,7 @@ namespace SshTransport
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
-						if (macParts.Length >= 3 && !macParts[2].Equals("256"))
+						if (macParts.Length < 3)
 						{
 							macAlgorithm = "hmacsha256";
 						}

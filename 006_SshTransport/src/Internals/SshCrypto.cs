@@ -74,7 +74,7 @@ namespace SshTransport
 
 		/// <summary>
 		/// Checks a signature with the key's parameters: RSA (PKCS#1 v1.5 with the named hash), DSA
-		/// (SHA-1, r || s) or ECDSA (r || s, the curve's hash).
+		/// (SHA-1, r || s), ECDSA (r || s, the curve's hash) or Ed25519 (no hash name).
 		/// </summary>
 		public static bool S(object keyParameters, byte[] signature, byte[] data, string hashName)
 		{
@@ -96,7 +96,7 @@ namespace SshTransport
 			}
 			if (keyParameters is EcdsaKey)
 			{
-				if (hashName == null) throw new SshException(1031, "Ed25519 signatures are not supported in this build.");
+				if (hashName == null) return Ed25519.Verify(((EcdsaKey)keyParameters).B, signature, data);
 				return CurveHelper.Verify((EcdsaKey)keyParameters, signature, data);
 			}
 			throw new SshException(1031, "Unknown key type.");

@@ -391,6 +391,96 @@ namespace SshTransport
 		}
 	}
 
+	/// <summary>
+	/// Ed25519 signatures (RFC 8032): Verify checks a 64-byte signature R || S with a 32-byte public
+	/// key over the message.
+	/// </summary>
+	internal static class Ed25519
+	{
+		private static readonly BigInteger P = BigInteger.Pow(2, 255) - 19;
+		private static readonly BigInteger L = BigInteger.Pow(2, 252) + BigInteger.Parse("27742317777372353535851937790883648493");
+		private static readonly BigInteger D = Mod(-121665 * CurveHelper.Inverse(121666, P));
+		private static readonly BigInteger I = BigInteger.ModPow(2, (P - 1) / 4, P);
+		private static readonly BigInteger[] Base = Decode(Little("5866666666666666666666666666666666666666666666666666666666666666"));
+
+		private static BigInteger Mod(BigInteger value) { value %= P; return value.Sign < 0 ? value + P : value; }
+
+		private static byte[] Little(string hex)
+		{
+			byte[] data = new byte[hex.Length / 2];
+			for (int index = 0; index < data.Length; index++) data[index] = Convert.ToByte(hex.Substring(index * 2, 2), 16);
+			return data;
+		}
+
+		private static BigInteger FromLittle(byte[] data)
+		{
+			byte[] unsigned = new byte[data.Length + 1];
+			Array.Copy(data, unsigned, data.Length);
+			return new BigInteger(unsigned);
+		}
+
+		// points in extended coordinates (X, Y, Z, T)
+		private static BigInteger[] Add(BigInteger[] a, BigInteger[] b)
+		{
+			BigInteger A = Mod((a[1] - a[0]) * (b[1] - b[0])), B = Mod((a[1] + a[0]) * (b[1] + b[0]));
+			BigInteger C = Mod(2 * a[3] * b[3] * D), E = Mod(2 * a[2] * b[2]);
+			BigInteger e = B - A, f = E - C, g = E + C, h = B + A;
+			return new BigInteger[] { Mod(e * f), Mod(g * h), Mod(f * g), Mod(e * h) };
+		}
+
+		private static BigInteger[] Multiply(BigInteger scalar, BigInteger[] point)
+		{
+			BigInteger[] result = { 0, 1, 1, 0 };
+			while (scalar > 0)
+			{
+				if (!scalar.IsEven) result = Add(result, point);
+				point = Add(point, point);
+				scalar >>= 1;
+			}
+			return result;
+		}
+
+		private static BigInteger[] Decode(byte[] encoded)
+		{
+			byte[] copy = (byte[])encoded.Clone();
+			int sign = copy[31] >> 7;
+			copy[31] &= 0x7f;
+			BigInteger y = FromLittle(copy);
+			if (y >= P) return null;
+			BigInteger x2 = Mod((y * y - 1) * CurveHelper.Inverse(D * y * y + 1, P));
+			BigInteger x = BigInteger.ModPow(x2, (P + 3) / 8, P);
+			if (Mod(x * x - x2) != 0) x = Mod(x * I);
+			if (Mod(x * x - x2) != 0) return null;
+			if ((int)(x % 2) != sign) x = P - x;
+			return new BigInteger[] { x, y, 1, Mod(x * y) };
+		}
+
+		private static bool Same(BigInteger[] a, BigInteger[] b)
+		{
+			return Mod(a[0] * b[2] - b[0] * a[2]) == 0 && Mod(a[1] * b[2] - b[1] * a[2]) == 0;
+		}
+
+		public static bool Verify(byte[] publicKey, byte[] signature, byte[] message)
+		{
+			if (publicKey == null || publicKey.Length != 32 || signature == null || signature.Length != 64) return false;
+			BigInteger[] a = Decode(publicKey);
+			BigInteger[] r = Decode(ByteUtil.K(signature, 0, 32));
+			BigInteger s = FromLittle(ByteUtil.K(signature, 32, 32));
+			if (a == null || r == null || s >= L) return false;
+			byte[] hashed;
+			using (var sha = SHA512.Create())
+			{
+				byte[] input = new byte[64 + message.Length];
+				Array.Copy(signature, 0, input, 0, 32);
+				Array.Copy(publicKey, 0, input, 32, 32);
+				Array.Copy(message, 0, input, 64, message.Length);
+				hashed = sha.ComputeHash(input);
+			}
+			BigInteger h = FromLittle(hashed) % L;
+			return Same(Multiply(s, Base), Add(r, Multiply(h, a)));
+		}
+	}
+
 	/// <summary>Makes the EcdsaKey of an elliptic-curve (f) or Edwards-curve (y) key pair.</summary>
 	internal static class KeyBuilder
 	{

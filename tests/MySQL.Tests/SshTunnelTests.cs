@@ -1,0 +1,66 @@
+using System;
+using System.IO;
+using System.Threading;
+using SshTransport;
+using Xunit;
+
+namespace MySQL.Tests
+{
+    /// <summary>
+    /// Runs the SSH transport (SshChannel over SshEngine and the SSH session) against the SSH server
+    /// on this machine, with a direct-tcpip channel to the local MariaDB server.
+    /// </summary>
+    public class SshTunnelTests
+    {
+        /// <summary>Keeps what arrives on the channel.</summary>
+        private sealed class Sink : IDataSink
+        {
+            public readonly MemoryStream Received = new MemoryStream();
+
+            public bool TrySendData(byte[] data, int offset, int count)
+            {
+                lock (Received)
+                {
+                    Received.Write(data, offset, count);
+                    Monitor.PulseAll(Received);
+                }
+                return true;
+            }
+        }
+
+        [Fact]
+        public void WithHmacSha2512AndAnEd25519HostKeyTheChannelCarriesTheServersGreeting()
+        {
+            // Offering only these, the client gets hmac-sha2-512 (512-bit MAC keys and MACs) and checks
+            // the server's Ed25519 signature of the key exchange.
+            SshChannel channel = new SshChannel();
+            channel.SetAuthValue(MariaDbTests.Host);
+            channel.SetIntOption(MariaDbTests.SshPort);
+            channel.SetStringOption(MariaDbTests.SshUser);
+            channel.SetHostNameOption(MariaDbTests.SshPassword);
+            channel.GetStringOption("SSHMacAlgorithms=hmac-sha2-512");
+            channel.GetStringOption("SSHPublicKeyAlgorithms=ssh-ed25519");
+            channel.SetTarget(MariaDbTests.Host);
+            channel.SetPort(MariaDbTests.Port);
+            Sink sink = new Sink();
+            channel.SetDataSink(sink);
+            try
+            {
+                channel.SetEnabledFlag(true);
+                ((IConnection)channel).Initialize();
+                lock (sink.Received)
+                {
+                    while (sink.Received.Length < 5 && Monitor.Wait(sink.Received, 10000)) { }
+                }
+                byte[] greeting = sink.Received.ToArray();
+                Assert.True(greeting.Length >= 5);
+                Assert.Equal(10, greeting[4]);
+            }
+            finally
+            {
+                channel.Flush();
+                channel.SetEnabledFlag(false);
+            }
+        }
+    }
+}
