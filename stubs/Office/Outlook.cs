@@ -23,12 +23,18 @@ namespace Microsoft.Office.Interop.Outlook
         {
             throw new System.Runtime.InteropServices.COMException("The mail program's folder " + EntryIDFolder + " is not available here.");
         }
+
+        public MAPIFolder PickFolder()
+        {
+            throw new System.Runtime.InteropServices.COMException("The mail program's folder picker is not available here.");
+        }
     }
 
     public class MAPIFolder
     {
         public string Name { get; set; } = "";
         public string EntryID { get; set; } = "";
+        public string StoreID { get; set; } = "";
         public Items Items { get; } = new Items();
     }
 

@@ -186,12 +186,20 @@ End Class
 
 ''' <summary>
 ''' Every dialog in the build opens: InitializeComponent reads its icon and pictures from the
-''' form's resources, and the dialogs take the product icon from My.Resources.
+''' form's resources, and the dialogs take the product icon from My.Resources. Some dialogs read
+''' the active presentation as they open, as their buttons need one.
 ''' </summary>
+<Collection("Started add-in")>
 Public Class FormResourcesTests
+    Private ReadOnly _AddIn As StartedAddIn
+
+    Public Sub New(AddIn As StartedAddIn)
+        _AddIn = AddIn
+    End Sub
 
     <Fact>
     Public Sub EveryDialogOpensWithItsResources()
+        Dim Pres As Microsoft.Office.Interop.PowerPoint.Presentation = _AddIn.App.Presentations.Add()
         Dim Forms = GetType(DP2010.FormTip).Assembly.GetTypes().Where(Function(t) GetType(Form).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing).ToList
         Assert.NotEmpty(Forms)
         For Each FormType As Type In Forms
@@ -200,6 +208,7 @@ Public Class FormResourcesTests
             End Using
         Next
         Assert.Equal(16, Global.DP2010.My.Resources.ProductIcon.Width)
+        Pres.Close()
     End Sub
 
 End Class

@@ -83,4 +83,44 @@ Public Class StartTests
         Pres.Close()
     End Sub
 
+    <Fact>
+    Public Sub ASlideShowBegunStepsAndEndsThroughTheAddInsSlideShowCode()
+        Dim Shp As PowerPoint.Shape = Nothing
+        Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
+        Pres.Slides.Add(2)
+        Dim Textbox As New Design.Textbox(Pres, Shp, "")
+        Textbox.RowNumber = 1
+        Dim LogBefore As Integer = _AddIn.LogText().Length
+
+        Pres.SlideShowSettings.Run()
+        Assert.NotNull(DPFW.SlideShow)
+        Pres.SlideShowWindow.View.Next()
+        Pres.SlideShowWindow.View.Exit()
+
+        Dim Log As String = _AddIn.LogText().Substring(LogBefore)
+        Assert.Null(DPFW.SlideShow)
+        Assert.Contains("SlideShowBegin " & Pres.FullName & " done.", Log)
+        Assert.Contains("StopSlideShow initiated", Log)
+        Assert.DoesNotContain("Error", Log)
+        Pres.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SavingADataPointPresentationSignsItUnlicensedAndTheSignatureSurvivesReopening()
+        Dim Shp As PowerPoint.Shape = Nothing
+        Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
+        Dim Textbox As New Design.Textbox(Pres, Shp, "")
+        Textbox.RowNumber = 1
+        Dim FileName As String = Path.Combine(Path.GetTempPath(), "dp-start-" & Guid.NewGuid().ToString("N") & ".pptx")
+
+        Pres.SaveAs(FileName)
+        Pres.Close()
+        Dim Reopened As PowerPoint.Presentation = _AddIn.App.Presentations.Open(FileName)
+
+        Assert.Equal("0", Reopened.Tags("PRESENTATIONPOINT DATAPOINT LICENSEDSAVE"))
+        Assert.Equal("DP15STD", Reopened.Tags("PRESENTATIONPOINT DATAPOINT PRODUCTCODE"))
+        Reopened.Close()
+        File.Delete(FileName)
+    End Sub
+
 End Class
