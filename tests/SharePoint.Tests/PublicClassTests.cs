@@ -60,7 +60,26 @@ namespace SharePoint.Tests
                 SharePointCommand items = new SharePointCommand("SELECT * FROM [Tasks]", connection);
                 items.CommandType = CommandType.Text;
                 Assert.Throws<LicenseException>(() => new SharePointDataAdapter(items).Fill(new DataTable()));
+                SharePointException schema = Assert.Throws<SharePointException>(() => connection.GetSchema("Tables"));
+                Assert.IsType<LicenseException>(schema.InnerException);
                 Assert.Empty(server.Requests);
+            }
+        }
+
+        [Theory]
+        [InlineData(";Cache Metadata=true", 1)]
+        [InlineData("", 2)]
+        public void ListsAreTablesAndTheMetadataCacheAnswersARepeatedListing(string cacheSetting, int requests)
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server) + cacheSetting))
+            {
+                connection.Open();
+                SharePointConnection2 data = connection.GetConnectionSettings();
+                Assert.Equal(new[] { "Tasks", "Contacts" }, Array.ConvertAll(data.GetTables(null, null, null), t => t.GetTableName()));
+                Assert.Equal("Lists", Assert.Single(data.GetViews(null, null, null)).GetTableName());
+                Assert.Equal(2, data.GetTables(null, null, null).Length);
+                Assert.Equal(requests, server.Requests.Count);
             }
         }
 

@@ -18,18 +18,12 @@ namespace ODataProvider
 		public object DS() { return this.keys.Current; }
 	}
 
-	/// <summary>Steps through the entries of a list.</summary>
-	internal sealed class ColumnEnumerator<T> : IDisposable
+	/// <summary>Steps through the entries of a list (the current entry also as get_Current()).</summary>
+	internal sealed class ColumnEnumerator<T> : ItemEnumerator<T>
 	{
-		private readonly IEnumerator<T> items;
-
-		public ColumnEnumerator(IEnumerable<T> items) { this.items = new List<T>(items).GetEnumerator(); }
-
-		public bool MoveNext() { return this.items.MoveNext(); }
+		public ColumnEnumerator(IEnumerable<T> items) : base(items) { }
 
 		public T get_Current() { return this.items.Current; }
-
-		public void Dispose() { this.items.Dispose(); }
 	}
 
 	/// <summary>A list of values (names, row values) read by position.</summary>

@@ -29,6 +29,9 @@ namespace ODataProvider
 		internal abstract SharePointConnection2 DataConnection { get; }
 		internal abstract void Initialize();
 
+		/// <summary>The runtime licence check the commands run before they read the site.</summary>
+		internal abstract void ValidateRuntimeKey();
+
 		/// <summary>The data connection once made, or null.</summary>
 		internal SharePointConnection2 GetConnectionSettings()
 		{
@@ -120,13 +123,14 @@ namespace ODataProvider
 			return written.ToString();
 		}
 
-		/// <summary>The schema collections: MetaDataCollections, Tables, Views, Columns, Procedures, ProcedureParameters.</summary>
+		/// <summary>The schema collections (MetaDataCollections, Tables, Views, Columns, Procedures, ProcedureParameters), read behind the licence check as the commands are.</summary>
 		internal DataTable G(string collection, string[] restrictions)
 		{
 			if (State != ConnectionState.Open)
 			{
 				Open();
 			}
+			ValidateRuntimeKey();
 			SharePointConnection2 connection = g;
 			string r0 = Restriction(restrictions, 0), r1 = Restriction(restrictions, 1), r2 = Restriction(restrictions, 2);
 			DataTable table = new DataTable(collection);

@@ -131,17 +131,27 @@ namespace ODataProvider
 	}
 
 	/// <summary>
-	/// The metadata cache of a connection: tables, views, columns and procedures asked once are kept
-	/// (by their restrictions) and given again until i() clears them. G tells which cache flags the
-	/// connection's settings set (CacheMetadata).
+	/// The metadata cache of a connection as a layer of its data access chain: tables, views,
+	/// procedures, columns, indexes and parameters asked once are kept in a SchemaCache and given
+	/// again until i() drops them (a full listing marks its level as held, so a name not in it is
+	/// known to be absent). G tells which cache flags the connection's settings set (CacheMetadata).
 	/// </summary>
 	internal sealed class SchemaCache2 : ProxyIDataAccess
 	{
-		private readonly Dictionary<string, object> entries = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+		private static readonly List<SchemaCache2> all = new List<SchemaCache2>();
+		private readonly SharePointConnection2 connection;
+		private SchemaCache cache;
 
 		public SchemaCache2(SharePointConnection2 connection, IDataAccess next) : base(connection, next)
 		{
+			this.connection = connection;
+			this.cache = NewCache();
 			lock (all) all.Add(this);
+		}
+
+		private SchemaCache NewCache()
+		{
+			return new SchemaCache(connection.GetCatalogName(), connection.GetSchemaName(), 0);
 		}
 
 		public static CacheFlags G(SharePointConnection2 connection)
@@ -151,40 +161,77 @@ namespace ODataProvider
 			return flags;
 		}
 
+		/// <summary>Drops what this connection's cache holds.</summary>
 		public void i()
 		{
-			lock (entries) entries.Clear();
+			cache = NewCache();
 			lock (all) all.Remove(this);
 		}
 
-		private static readonly List<SchemaCache2> all = new List<SchemaCache2>();
-
-		/// <summary>Clears the metadata caches of every connection (RESET SCHEMA CACHE).</summary>
+		/// <summary>Drops what the metadata caches of every connection hold (RESET SCHEMA CACHE).</summary>
 		public static void Clear()
 		{
 			SchemaCache2[] caches;
 			lock (all) caches = all.ToArray();
-			foreach (SchemaCache2 cache in caches) lock (cache.entries) cache.entries.Clear();
+			foreach (SchemaCache2 layer in caches) layer.cache = layer.NewCache();
 		}
 
-		private T Cached<T>(string kind, string a, string b, string c, Func<T> read) where T : class
+		public override TableInfo[] GetTables(string catalog, string schema, string table)
 		{
-			string key = kind + "|" + a + "|" + b + "|" + c;
-			lock (entries)
-			{
-				object value;
-				if (entries.TryGetValue(key, out value)) return (T)value;
-			}
-			T result = read();
-			lock (entries) entries[key] = result;
-			return result;
+			TableInfo[] tables = cache.GetTables(catalog, schema, table);
+			if (tables != null) return tables;
+			tables = base.GetTables(catalog, schema, table);
+			if (tables != null) cache.AddTables(catalog, schema, tables);
+			if (table == null) cache.ApplyState(CacheEnums.ObjectKind.tables, catalog, schema, CacheEnums.CacheState.lock_Renamed);
+			return tables;
 		}
 
-		public override TableInfo[] GetTables(string catalog, string schema, string table) { return Cached("tables", catalog, schema, table, () => base.GetTables(catalog, schema, table)); }
-		public override TableInfo[] GetViews(string catalog, string schema, string view) { return Cached("views", catalog, schema, view, () => base.GetViews(catalog, schema, view)); }
-		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return Cached("columns", catalog, schema, table, () => base.GetColumns(catalog, schema, table)); }
-		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return Cached("procedures", catalog, schema, procedure, () => base.GetProcedures(catalog, schema, procedure)); }
-		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return Cached("parameters", catalog, schema, procedure, () => base.GetProcedureParameters(catalog, schema, procedure)); }
+		public override TableInfo[] GetViews(string catalog, string schema, string view)
+		{
+			TableInfo[] views = cache.GetViews(catalog, schema, view);
+			if (views != null) return views;
+			views = base.GetViews(catalog, schema, view);
+			if (views != null) cache.AddViews(catalog, schema, views);
+			if (view == null) cache.ApplyState(CacheEnums.ObjectKind.views, catalog, schema, CacheEnums.CacheState.lock_Renamed);
+			return views;
+		}
+
+		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure)
+		{
+			SpInfo[] procedures = cache.GetProcedures(catalog, schema, procedure);
+			if (procedures != null) return procedures;
+			procedures = base.GetProcedures(catalog, schema, procedure);
+			if (procedures != null) cache.AddProcedures(catalog, schema, procedures);
+			if (procedure == null) cache.ApplyState(CacheEnums.ObjectKind.sps, catalog, schema, CacheEnums.CacheState.lock_Renamed);
+			return procedures;
+		}
+
+		public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
+		{
+			ColumnInfo[] columns = cache.GetColumns(catalog, schema, table);
+			if (columns != null) return columns;
+			columns = base.GetColumns(catalog, schema, table);
+			if (columns != null) cache.AddColumns(catalog, schema, table, columns);
+			return columns;
+		}
+
+		public override IndexInfo[] GetIndexes(string catalog, string schema, string table)
+		{
+			IndexInfo[] indexes = cache.GetIndexes(catalog, schema, table);
+			if (indexes != null) return indexes;
+			indexes = base.GetIndexes(catalog, schema, table);
+			if (indexes != null) cache.AddIndexes(catalog, schema, table, indexes);
+			return indexes;
+		}
+
+		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
+		{
+			SpParameterInfo[] parameters = cache.GetProcedureParameters(catalog, schema, procedure);
+			if (parameters != null) return parameters;
+			parameters = base.GetProcedureParameters(catalog, schema, procedure);
+			if (parameters != null) cache.AddProcedureParameters(catalog, schema, procedure, parameters);
+			return parameters;
+		}
 	}
 
 	/// <summary>

@@ -131,19 +131,17 @@ namespace ODataProvider
 	}
 
 	/// <summary>Steps through the entries of a list (MoveNext, Current).</summary>
-	internal sealed class ItemEnumerator<T> : IDisposable
+	internal class ItemEnumerator<T> : IDisposable
 	{
-		private readonly ColumnEnumerator<T> inner;
+		protected readonly IEnumerator<T> items;
 
-		private ItemEnumerator(ColumnEnumerator<T> inner) { this.inner = inner; }
+		public ItemEnumerator(IEnumerable<T> items) { this.items = new List<T>(items).GetEnumerator(); }
 
-		public static implicit operator ItemEnumerator<T>(ColumnEnumerator<T> inner) { return new ItemEnumerator<T>(inner); }
+		public bool MoveNext() { return this.items.MoveNext(); }
 
-		public bool MoveNext() { return inner.MoveNext(); }
+		public T Current { get { return this.items.Current; } }
 
-		public T Current { get { return inner.get_Current(); } }
-
-		public void Dispose() { inner.Dispose(); }
+		public void Dispose() { this.items.Dispose(); }
 	}
 
 	/// <summary>Positions or extra values by name (case ignored).</summary>

@@ -358,8 +358,8 @@ namespace ODataProvider
 {
 	internal static class BuilderListExtensions
 	{
-		/// <summary>Adds the rows at the end of the list.</summary>
-		public static void W(this ValueList<BuilderState> list, ValueList<BuilderState> rows) { if (rows != null) list.AddRange(rows); }
+		/// <summary>Adds the entries at the end of the list.</summary>
+		public static void W<T>(this ValueList<T> list, IEnumerable<T> entries) { if (entries != null) list.AddRange(entries); }
 	}
 }
 
@@ -418,5 +418,55 @@ namespace ODataProvider
 	{
 		/// <summary>The number of entries.</summary>
 		public static int q<TKey, TValue>(this StringDictionary<TKey, TValue> map) { return map.Count; }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>The kinds of objects the metadata cache keeps and the states of its entries.</summary>
+	internal static class CacheEnums
+	{
+		public enum ObjectKind { catalogs, schemas, tables, views, sps }
+
+		/// <summary>live: the entry was read and stands; lock_Renamed: it is held and no later state replaces it.</summary>
+		public enum CacheState { live, lock_Renamed }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>A value the metadata cache keeps (r) with the time it was stored in milliseconds (w).</summary>
+	internal sealed class CacheEntry
+	{
+		public object r;
+		public long w;
+
+		/// <summary>Whether more than the seconds have passed since the value was stored.</summary>
+		public bool IsExpired(int seconds) { return ArrayHelper.O() - w > seconds * 1000L; }
+	}
+}
+
+namespace ODataProvider
+{
+	internal static class ObjectMapExtensions
+	{
+		/// <summary>The keys of the map.</summary>
+		public static KeyEnumerator i(this StringDictionary<string, object> map) { return new KeyEnumerator(map.Keys); }
+
+		/// <summary>The value under the key, or null.</summary>
+		public static object r(this StringDictionary<string, object> map, object key)
+		{
+			object value;
+			return key is string && map.TryGetValue((string)key, out value) ? value : null;
+		}
+	}
+
+	internal static partial class StringHelper
+	{
+		/// <summary>Whether the text begins with the prefix (case ignored when asked).</summary>
+		public static bool u(string text, string prefix, bool ignoreCase)
+		{
+			return text != null && prefix != null && text.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+		}
 	}
 }

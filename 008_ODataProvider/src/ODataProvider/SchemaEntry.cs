@@ -12,9 +12,9 @@ namespace ODataProvider
 		private CacheEnums.CacheState viewState;
 		private CacheEnums.CacheState procedureState;
 		private SchemaInfo schemaInfo;
-		private NameValueStore tables;
-		private NameValueStore views;
-		private NameValueStore procedures;
+		private StringDictionary<string, object> tables;
+		private StringDictionary<string, object> views;
+		private StringDictionary<string, object> procedures;
 
 		internal SchemaEntry(SchemaInfo info)
 		{
@@ -22,14 +22,14 @@ namespace ODataProvider
 			this.tableState = CacheEnums.CacheState.live;
 			this.viewState = CacheEnums.CacheState.live;
 			this.procedureState = CacheEnums.CacheState.live;
-			tables = new NameValueStore();
-			views = new NameValueStore();
-			procedures = new NameValueStore();
+			tables = new StringDictionary<string, object>();
+			views = new StringDictionary<string, object>();
+			procedures = new StringDictionary<string, object>();
 		}
 		/// <summary>
 		/// An existing name is removed first, so the newest item always replaces the old one.
 		/// </summary>
-		private static void Store(string name, object item, NameValueStore store)
+		private static void Store(string name, object item, StringDictionary<string, object> store)
 		{
 			string key = SchemaCache.NormalizeKey(name);
 			if (store.ContainsKey(key))
@@ -47,7 +47,7 @@ namespace ODataProvider
 		/// answers when it is present, or with an empty list when the kind is lock_Renamed;
 		/// otherwise null signals "load it".
 		/// </summary>
-		private static ValueList<object> Collect(CacheEnums.CacheState state, string name, NameValueStore store)
+		private static ValueList<object> Collect(CacheEnums.CacheState state, string name, StringDictionary<string, object> store)
 		{
 			ValueList<object> retVal = new ValueList<object>();
 			if (name == null)

@@ -470,7 +470,7 @@ set
       /// This reads connString and g without null checks, so ConnString and Initialize must already
       /// have run before it is called.
       /// </summary>
-      internal void ValidateRuntimeKey() {
+      internal override void ValidateRuntimeKey() {
      if(!rtk_pass) {
           // A runtime key from the connection string is used only when none was supplied to the
           // constructor or set through RuntimeLicense.
