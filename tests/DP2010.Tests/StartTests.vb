@@ -123,4 +123,35 @@ Public Class StartTests
         File.Delete(FileName)
     End Sub
 
+    <Fact>
+    Public Sub ASlideShowFillsATextboxFromItsXMLQuery()
+        Dim Shp As PowerPoint.Shape = Nothing
+        Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
+        Dim File As String = Path.Combine(Path.GetTempPath(), "dp-start-" & Guid.NewGuid().ToString("N") & ".xml")
+        IO.File.WriteAllText(File, "<Sales><Row><Region>North</Region></Row><Row><Region>South</Region></Row></Sales>")
+        Dim Connection As New DataServer.DataConnection(Pres, 1, "", DataServer.enumConnectionLevel.Connection, -1)
+        Connection.Type = DataServer.enumConnectionTypes.XMLFile
+        Connection.Name = "Sales file"
+        Connection.XMLFile.Filename = File
+        Dim Query As New DataServer.DataConnection(Pres, 2, "", DataServer.enumConnectionLevel.Query, 1)
+        Query.Type = DataServer.enumConnectionTypes.XMLFile
+        Query.Name = "Sales"
+        Query.XMLFile.Filename = File
+        Query.XMLFile.DataTable = "Row"
+        Dim PresProps As New Presentation(Pres, DPFW.DataServer)
+        PresProps.DataConnections = New List(Of DataServer.DataConnection) From {Connection, Query}
+        Dim Textbox As New Design.Textbox(Pres, Shp, "")
+        Textbox.DataConnectionID = 2
+        Textbox.Column = "Region"
+        Textbox.RowNumber = 2
+
+        Pres.SlideShowSettings.Run()
+        Dim Shown As String = Shp.TextFrame.TextRange.Text
+        Pres.SlideShowWindow.View.Exit()
+
+        Assert.Equal("South", Shown)
+        Pres.Close()
+        IO.File.Delete(File)
+    End Sub
+
 End Class
