@@ -193,6 +193,31 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void ValuesLargerThanTheSshWindowCrossTheTunnelBothWays()
+        {
+            // The channel window is 1 MB: the upload waits for window adjustments, the download sends them.
+            MySqlClientConnection tunnelled = OpenThroughSsh(SshPassword, null);
+            try
+            {
+                QueryContext upload = new QueryContext("SELECT LENGTH(@v)", 1, tunnelled);
+                upload.O("v", FieldType.UNDEFINED, new string('y', 3000000));
+                MySqlResultSet length = upload.c();
+                Assert.True(length.Next());
+                Assert.Equal("3000000", (string)length.GetValue(0, FieldType.String));
+                length.Close();
+
+                MySqlResultSet download = new QueryContext("SELECT REPEAT('x', 5000000)", 1, tunnelled).c();
+                Assert.True(download.Next());
+                Assert.Equal(5000000, ((string)download.GetValue(0, FieldType.String)).Length);
+                download.Close();
+            }
+            finally
+            {
+                tunnelled.Close();
+            }
+        }
+
+        [Fact]
         public void TheSshServerRefusesAWrongSshPassword()
         {
             Exception error = Assert.ThrowsAny<Exception>(() => OpenThroughSsh(SshPassword + "-wrong", null));

@@ -35,6 +35,7 @@ namespace SshTransport
 		private bool tcpKeepAlive, linger;
 		private int inBufferSize;
 		private SshException closeError;
+		private long lastReceived;
 
 		public SshConnectionBase(object owner, Socket socket, object context)
 		{
@@ -155,6 +156,7 @@ namespace SshTransport
 			{
 				if (to()) return;
 				closeError = null;
+				lastReceived = ByteUtil.G();
 				engine = new SocketEngine(new Listener(this));
 				engine.n(remoteHost);
 				engine.O(remotePort);
@@ -209,14 +211,30 @@ namespace SshTransport
 			if (timer != null) timer.Dispose();
 		}
 
-		/// <summary>Waits (the lock held) until received data or a state change wakes it, or the timeout ends.</summary>
+		/// <summary>
+		/// Waits until received data or a state change wakes it, or the timeout ends. A caller that
+		/// holds the lock dnx has checked its condition under it and waits the whole timeout; one that
+		/// doesn't waits in short steps (its condition may change before it gets the lock) and times
+		/// out when nothing has arrived for the timeout.
+		/// </summary>
 		protected internal void Ln()
 		{
-			int wait = timeout > 0 ? timeout * 1000 : Timeout.Infinite;
-			if (!Monitor.Wait(dnx, wait))
+			if (Monitor.IsEntered(dnx))
 			{
-				throw new SshException(301, "Timeout: no answer from the SSH server in " + timeout + " seconds.");
+				int wait = timeout > 0 ? timeout * 1000 : Timeout.Infinite;
+				if (!Monitor.Wait(dnx, wait)) throw TimedOut();
+				return;
 			}
+			lock (dnx)
+			{
+				Monitor.Wait(dnx, 50);
+				if (timeout > 0 && ByteUtil.G() - lastReceived > timeout * 1000L) throw TimedOut();
+			}
+		}
+
+		private SshException TimedOut()
+		{
+			return new SshException(301, "Timeout: no answer from the SSH server in " + timeout + " seconds.");
 		}
 
 		// sending
@@ -325,6 +343,7 @@ namespace SshTransport
 		{
 			lock (dnx)
 			{
+				lastReceived = ByteUtil.G();
 				if (m() && held.Length == 0)
 				{
 					Jk(data, false);
