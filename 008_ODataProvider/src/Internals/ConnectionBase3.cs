@@ -49,9 +49,11 @@ namespace ODataProvider
 			return GetExecutionType().GetStatement(DataConnection, commandType, commandText);
 		}
 
+		/// <summary>Opens the data connection with the options of the option table (again after a close, which drops them there).</summary>
 		public override void Open()
 		{
 			SharePointConnection2 connection = DataConnection;
+			connection.a(o);
 			if (avj != null)
 			{
 				connection.SetLogSink(new LogHandlerSink(this));
