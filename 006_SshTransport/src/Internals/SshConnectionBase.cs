@@ -343,6 +343,8 @@ namespace SshTransport
 		{
 			lock (dnx)
 			{
+				// Bytes read before a close that another thread has made since are of no use.
+				if (!to()) return;
 				lastReceived = ByteUtil.G();
 				if (m() && held.Length == 0)
 				{
