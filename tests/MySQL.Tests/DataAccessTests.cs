@@ -146,5 +146,20 @@ namespace MySQL.Tests
                 Assert.False(reader.Read());
             }
         }
+
+        [Fact]
+        public void MySqlsStringFormsReachTheServerAsStrings()
+        {
+            // MySQL reads "..." as a string and \' as a quote inside one.
+            Run("INSERT INTO " + table + " (id, name) VALUES (1, \"dq\"), (2, 'O\\'Brien \\\\ x')");
+
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT name FROM " + table + " WHERE name = \"dq\" OR id = 2 ORDER BY id"), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal("dq", reader["name"]);
+                Assert.True(reader.Read());
+                Assert.Equal("O'Brien \\ x", reader["name"]);
+            }
+        }
     }
 }

@@ -102,6 +102,14 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AParameterAfterAnEscapedQuoteIsBound()
+        {
+            Execute("INSERT INTO " + table + " (name, qty) VALUES ('It\\'s \\\"q\\\"', @qty)", "qty", "7");
+
+            Assert.Equal(new[] { "7" }, Column("SELECT qty FROM " + table + " WHERE name = 'It''s \"q\"'", 0));
+        }
+
+        [Fact]
         public void InsertUpdateAndDeleteReportTheRowsTheyTouched()
         {
             Assert.Equal(1, Execute("INSERT INTO " + table + " (name, qty) VALUES ('a', 1)"));

@@ -98,12 +98,24 @@ namespace SshTransport
 		}
 
 		/// <summary>
+		/// Reads a statement under the dialect the provider names (DbOptions.Dialect: a dialect, or
+		/// "MySQL", whose strings may be double-quoted and hold backslash escapes).
+		/// </summary>
+		private SqlParser Parse(string sql)
+		{
+			object configured = GetDbOption(DbOptions.Dialect);
+			IDialect dialect = configured as IDialect;
+			if (dialect == null && "MySQL".Equals(configured as string, StringComparison.OrdinalIgnoreCase)) dialect = new MySQLDialect();
+			return dialect == null ? SqlParser.Parse(sql) : SqlParser.Parse(sql, dialect);
+		}
+
+		/// <summary>
 		/// Runs a statement (command type 1 text, 4 stored procedure) with its parameters and
 		/// returns its result.
 		/// </summary>
 		public IResultSet ExecuteQuery(int commandType, string sql, QueryParameterCollection parameters, int behavior)
 		{
-			return ExecuteQuery(new SQLQuery(SqlParser.Parse(sql), commandType), parameters, behavior);
+			return ExecuteQuery(new SQLQuery(Parse(sql), commandType), parameters, behavior);
 		}
 
 		/// <summary>
@@ -112,7 +124,7 @@ namespace SshTransport
 		/// </summary>
 		public SQLQuery PrepareQuery(int commandType, string sql)
 		{
-			SQLQuery query = new SQLQuery(SqlParser.Parse(sql), commandType);
+			SQLQuery query = new SQLQuery(Parse(sql), commandType);
 			IResultSet prepared = GetAccess().PrepareQuery(query);
 			if (prepared != null) query.SetPrepared(prepared);
 			return query;
