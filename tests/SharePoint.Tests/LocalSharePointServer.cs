@@ -88,7 +88,7 @@ namespace SharePoint.Tests
             if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
-            else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), out status);
+            else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), Between(body, "<rowLimit>", "</rowLimit>"), Between(body, "ListItemCollectionPositionNext=\"", "\""), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
             byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
             context.Response.StatusCode = status;
@@ -131,16 +131,23 @@ namespace SharePoint.Tests
             return xml.Append("</Fields></List>").ToString();
         }
 
-        private string ListItems(string listName, string query, out int status)
+        /// <summary>The rows of the list the CAML lets through, rowLimit at a time: a page that leaves rows gives the position to read on from (Paged=TRUE&amp;p_ID=n).</summary>
+        private string ListItems(string listName, string query, string rowLimit, string position, out int status)
         {
             status = 200;
             List<Dictionary<string, string>> rows;
             if (!Lists.TryGetValue(listName, out rows)) { status = 500; return Fault("List does not exist."); }
             StringBuilder xml = new StringBuilder("<listitems xmlns:s=\"uuid:BDC6E3F0-6DA3-11d1-A2A3-00AA00C14882\" xmlns:dt=\"uuid:C2F41010-65B3-11d1-A29F-00AA00C14882\" xmlns:rs=\"urn:schemas-microsoft-com:rowset\" xmlns:z=\"#RowsetSchema\"><rs:data ItemCount=\"" + rows.Count + "\">");
             XElement where = query.Length == 0 ? null : XElement.Parse(query).Element("Where");
-            foreach (Dictionary<string, string> row in rows)
+            List<Dictionary<string, string>> matching = rows.Where(row => where == null || Matches(where.Elements().First(), row)).ToList();
+            position = WebUtility.HtmlDecode(position);
+            int start = position.Length == 0 ? 0 : int.Parse(position.Substring(position.LastIndexOf('=') + 1));
+            int limit = rowLimit.Length == 0 ? int.MaxValue : int.Parse(rowLimit);
+            List<Dictionary<string, string>> page = matching.Skip(start).Take(limit).ToList();
+            xml.Replace("ItemCount=\"" + rows.Count + "\"", "ItemCount=\"" + page.Count + "\"");
+            if (start + page.Count < matching.Count) xml.Replace("<rs:data ", "<rs:data ListItemCollectionPositionNext=\"Paged=TRUE&amp;p_ID=" + (start + page.Count) + "\" ");
+            foreach (Dictionary<string, string> row in page)
             {
-                if (where != null && !Matches(where.Elements().First(), row)) continue;
                 xml.Append("<z:row");
                 foreach (KeyValuePair<string, string> field in row) xml.Append(" ows_" + field.Key + "=\"" + Esc(field.Value) + "\"");
                 xml.Append(" />");

@@ -104,6 +104,22 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AListIsReadPageByPage()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server) + "Page Size=2;"))
+            using (SharePointDataReader reader = Run(connection, "SELECT ID FROM [Tasks]"))
+            {
+                List<object> ids = new List<object>();
+                while (reader.Read()) ids.Add(reader["ID"]);
+                Assert.Equal(new object[] { 1, 2, 3 }, ids);
+                Assert.Equal(3, server.Requests.Count);
+                Assert.Contains("<rowLimit>2</rowLimit>", server.Requests[1].Body);
+                Assert.Contains("<Paging ListItemCollectionPositionNext=\"Paged=TRUE&amp;p_ID=2\" />", server.Requests[2].Body);
+            }
+        }
+
+        [Fact]
         public void SelectOnAListSendsTheCamlOfItsWhereAndFiltersWhatTheCamlCannotCarry()
         {
             using (LocalSharePointServer server = TasksServer())

@@ -18,9 +18,10 @@ namespace ODataProvider
 	/// The data access of a SharePoint site over its Lists.asmx service: the Lists view (its
 	/// columns as the LISTS.RSD script of the SOAP schema declares them, its rows from
 	/// GetListCollection) and every list as a table (its columns from GetList, its rows from
-	/// GetListItems with the CAML the query builder makes of the WHERE and ORDER BY). What the CAML
-	/// does not carry is filtered here; the select list picks the columns. The connection's URL,
-	/// User, Password, Auth Scheme, Timeout and proxy settings configure each request.
+	/// GetListItems with the CAML the query builder makes of the WHERE and ORDER BY, page by page of
+	/// PageSize items). What the CAML does not carry is filtered here; the select list picks the
+	/// columns. The connection's URL, User, Password, Auth Scheme, Timeout and proxy settings
+	/// configure each request.
 	/// </summary>
 	internal sealed class SharePointDataAccess : ProxyIDataAccess
 	{
@@ -278,19 +279,27 @@ namespace ODataProvider
 			ListItemsClient client = Configure(new ListItemsClient(reader, new object()));
 			client.SetListName(listName);
 			client.SetQuery(caml);
-			client.GetListItems();
+			int pageSize = connection.GetIntProperty("PageSize", 1000);
+			if (pageSize > 0) client.Config("RowLimit=" + pageSize);
 			List<BuilderState> rows = new List<BuilderState>();
 			ColumnInfo[] infos = columns.W();
-			for (int i = 0; i < reader.Count; i++)
+			// Each page goes on while the site gives a position to read on from; the pages' items
+			// stand one after the other in the client.
+			do
 			{
-				BuilderState row = new BuilderState();
-				foreach (ColumnInfo info in infos)
+				client.GetListItems();
+				for (int i = rows.Count; i < reader.Count; i++)
 				{
-					string value = client.FindMatchingValue(i, "ows_" + info.GetExtraInfo("internalcolumnname"));
-					row.AI(info.GetColumnName(), StringHelper.GD(value) ? null : value);
+					BuilderState row = new BuilderState();
+					foreach (ColumnInfo info in infos)
+					{
+						string value = client.FindMatchingValue(i, "ows_" + info.GetExtraInfo("internalcolumnname"));
+						row.AI(info.GetColumnName(), StringHelper.GD(value) ? null : value);
+					}
+					rows.Add(row);
 				}
-				rows.Add(row);
 			}
+			while (!StringHelper.GD(client.GetNextPageToken()));
 			return rows;
 		}
 

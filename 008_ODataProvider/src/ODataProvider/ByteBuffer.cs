@@ -81,11 +81,11 @@ namespace ODataProvider
 		/// <summary>Appends bytes.</summary>
 		public void b(byte[] bytes) { this.a(bytes); }
 
-		/// <summary>Appends text URL-encoded, as form and RPC bodies carry it.</summary>
-		public void KT(string text) { this.K(System.Web.HttpUtility.UrlEncode(text ?? "")); }
+		/// <summary>Appends text escaped for XML (&amp;, &lt;, &gt;, quotes), as the SOAP bodies and their attributes carry it.</summary>
+		public void KT(string text) { this.K(System.Security.SecurityElement.Escape(text ?? "")); }
 
 		/// <summary>Appends text URL-encoded, as form and RPC bodies carry it.</summary>
-		public void Km(string text) { this.KT(text); }
+		public void Km(string text) { this.K(System.Web.HttpUtility.UrlEncode(text ?? "")); }
 
 		/// <summary>The character at the index of the text.</summary>
 		public char KB(int index) { return this.Text()[index]; }

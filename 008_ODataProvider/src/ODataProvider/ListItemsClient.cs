@@ -486,6 +486,10 @@ namespace ODataProvider
 		{
 			this.nextPageToken.O(aa);
 		}
+		public string GetNextPageToken()
+		{
+			return this.nextPageToken.l();
+		}
 		public void SetQuery(string aa)
 		{
 			query.O(aa);
