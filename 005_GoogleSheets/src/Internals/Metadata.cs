@@ -102,6 +102,9 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>The engine data type of a type name (DataType).</summary>
+		public static int X(string typeName) { return DataType(typeName); }
+
 		internal static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;

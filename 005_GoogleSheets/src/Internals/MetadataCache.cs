@@ -181,6 +181,9 @@ namespace GoogleSheets {
 		/// <summary>The connector's options.</summary>
 		public DbOption qp() { return GetPoemOption(); }
 
+		/// <summary>A setting as a whole number, or the default.</summary>
+		public int K(string name, int defaultValue) { return GetConnectionPropertyAsInt(name, defaultValue); }
+
 		/// <summary>A setting's value.</summary>
 		public object C(string name) { return GetConnectionProperty(name); }
 

@@ -22,6 +22,7 @@ namespace GoogleSheets {
 		object Hb(string name);
 		void ae(string name, object value);
 		void xV(IApiMethod operation, JsonWriter item, object listener);
+		void UU(IApiMethod operation, JsonWriter item, object listener, object options);
 		JsonWriter[] ao(IApiMethod operation, JsonWriter item);
 		void aM(IApiMethod operation, JsonWriter item);
 		JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener);

@@ -60,6 +60,8 @@ namespace GoogleSheets {
 		}
 
 		public void xV(IApiMethod operation, JsonWriter item, object listener) { Run(operation, item, listener); }
+		/// <summary>Runs an operation on an item, its rows to the listener (xV; no caller gives options).</summary>
+		public void UU(IApiMethod operation, JsonWriter item, object listener, object options) { Run(operation, item, listener); }
 		public JsonWriter[] ao(IApiMethod operation, JsonWriter item) { return Run(operation, item, null).GetRows(); }
 		public void aM(IApiMethod operation, JsonWriter item) { Run(operation, item, null); }
 		public JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener) { return Run(operation, item, listener).GetRows(); }

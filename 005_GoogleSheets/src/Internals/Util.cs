@@ -308,6 +308,10 @@ namespace GoogleSheets {
 	internal class ApiException : Exception {
 		private readonly string code;
 
+		/// <summary>Where in its text an error was found (PositionedBase reads it).</summary>
+		protected internal int X;
+
+		protected ApiException() { }
 		public ApiException(string code, string message) : base(message) { this.code = code; }
 		public ApiException(string code, string message, Exception inner) : base(message, inner) { this.code = code; }
 		public ApiException(string code, string format, params object[] args) : base(string.Format(CultureInfo.InvariantCulture, format, args)) { this.code = code; }
