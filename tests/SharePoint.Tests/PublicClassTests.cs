@@ -104,6 +104,23 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AReadOnlyConnectionRunsOnlyQueries()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server) + "Readonly=true;"))
+            {
+                Exception error = Assert.ThrowsAny<Exception>(() => Run(connection, "INSERT INTO [Tasks] (Title) VALUES ('Plan')"));
+                Assert.Equal("The read-only data source supports only SELECT queries.", error.Message);
+                Assert.Empty(server.Requests);
+                using (SharePointDataReader reader = Run(connection, "SELECT Title FROM [Tasks] WHERE ID = 3"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Read", reader["Title"]);
+                }
+            }
+        }
+
+        [Fact]
         public void AListIsReadPageByPage()
         {
             using (LocalSharePointServer server = TasksServer())

@@ -101,13 +101,14 @@ namespace ODataProvider
 			return lastResult;
 		}
 
-		/// <summary>Compile: a write or DDL statement needs the capability the provider grants.</summary>
+		/// <summary>Compile: on a read-only connection (the Readonly setting) only queries run; procedures check it themselves.</summary>
 		protected internal virtual void ValidateProvider()
 		{
 			if (azl == null) throw ErrorFactory2.Create("EvdeFenStatement", "The statement has no connection.");
-			if (r && azl.IsReadOnly() && t != null && !(t.GetStatement() is SqlQueryStatement) && t.GetStatementType() != StatementType.EXEC)
+			if (azl.GetBoolProperty("readonly", false) && !azl.GetQueryPassthrough() && t != null && t.GetStatement() != null
+				&& !(t.GetStatement() is SqlQueryStatement) && t.GetStatementType() != StatementType.EXEC)
 			{
-				throw ErrorFactory2.Create("EvdeFenStatement", "The connection is read-only.");
+				throw ErrorFactory2.e("ExecuteException", "The read-only data source supports only SELECT queries.");
 			}
 		}
 
