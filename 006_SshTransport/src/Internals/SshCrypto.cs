@@ -121,10 +121,8 @@ namespace SshTransport
 					return dsa.SignData(data);
 				}
 			}
-			EcdsaKey key = keyParameters as EcdsaKey;
-			if (key == null || key.u == null) throw new KeyOperationException("The key has no private part.");
-			if (CurveHelper.aS(key)) throw new KeyOperationException("Ed25519 signatures are not supported in this build.");
-			return CurveHelper.Sign(key, data);
+			// Keys are read here without their private part (HostKey.rT), so no curve key signs.
+			throw new KeyOperationException("The key has no private part.");
 		}
 	}
 

@@ -219,7 +219,7 @@ namespace SshTransport
 	/// <summary>
 	/// The NIST prime curves P-256, P-384 and P-521 (y^2 = x^3 - 3x + b): key pairs for ECDH (H
 	/// chooses the curve, xM makes a pair), the shared secret (q), point decoding (O), coordinate
-	/// size (G) and ECDSA signatures over r || s (Sign, Verify); aS tells an Edwards-curve key.
+	/// size (G) and the check of ECDSA signatures over r || s (Verify); aS tells an Edwards-curve key.
 	/// </summary>
 	internal sealed class CurveHelper
 	{
@@ -301,29 +301,6 @@ namespace SshTransport
 			if (!OnCurve(key.U, q)) return false;
 			BigInteger[] point = Add(key.U, Multiply(key.U, e * w % n, g), Multiply(key.U, r * w % n, q));
 			return point != null && point[0] % n == r;
-		}
-
-		/// <summary>An ECDSA signature (r || s) over the data with the private scalar.</summary>
-		public static byte[] Sign(EcdsaKey key, byte[] data)
-		{
-			int size = G(key.U);
-			BigInteger n = Order(key.U);
-			BigInteger d = BigNumber.FromUnsigned(key.u);
-			BigInteger e = Digest(key.U, data);
-			BigInteger[] g = new BigInteger[] { Hex(Curves[key.U][2]), Hex(Curves[key.U][3]) };
-			while (true)
-			{
-				BigInteger k = BigNumber.FromUnsigned(CryptoUtil.ME(size + 8)) % n;
-				if (k.IsZero) continue;
-				BigInteger r = Multiply(key.U, k, g)[0] % n;
-				if (r.IsZero) continue;
-				BigInteger s = Inverse(k, n) * (e + r * d) % n;
-				if (s.IsZero) continue;
-				byte[] result = new byte[2 * size];
-				Array.Copy(BigNumber.ToUnsigned(r, size), 0, result, 0, size);
-				Array.Copy(BigNumber.ToUnsigned(s, size), 0, result, size, size);
-				return result;
-			}
 		}
 
 		private static BigInteger Digest(int index, byte[] data)
