@@ -21,4 +21,15 @@ namespace GoogleSheets {
 		}
 		public static string B(string message) { return message; }
 	}
+
+	/// <summary>Reads a function's number argument (TryParseDouble, in the invariant culture) and refuses one that is no number.</summary>
+	internal static class NumericParser {
+		public static bool TryParseDouble(string text, double[] value) {
+			return text != null && double.TryParse(text.Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out value[0]);
+		}
+
+		public static void ReportInvalidArgument(string function, string argument) {
+			throw FunctionErrors.CreateException(function, "The argument [{0}] is not a number.", argument);
+		}
+	}
 }
