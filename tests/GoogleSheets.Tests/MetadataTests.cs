@@ -26,6 +26,12 @@ namespace GoogleSheets.Tests {
 		}
 
 		[Fact]
+		public void SysProceduresListsTheProcedureOfTheName() {
+			DataTable table = Query("SELECT * FROM sys_procedures WHERE ProcedureName = 'CreateSpreadsheet'", "sys_procedures");
+			Assert.Equal(new[] { "CreateSpreadsheet" }, table.Rows.Cast<DataRow>().Select(r => (string)r["ProcedureName"]).ToArray());
+		}
+
+		[Fact]
 		public void SysSchemasListsTheConnectionsCatalogAndSchema() {
 			DataTable table = Query("SELECT * FROM sys_schemas", "sys_schemas");
 			Assert.Equal(1, table.Rows.Count);
