@@ -104,6 +104,30 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void TheMetadataTablesDescribeTheListsAndTheirColumns()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                using (SharePointDataReader tables = Run(connection, "SELECT TableName, TableType, Description FROM sys_tables"))
+                {
+                    // Listed by name.
+                    Assert.True(tables.Read());
+                    Assert.Equal("Contacts", tables[0]);
+                    Assert.True(tables.Read());
+                    Assert.Equal(new object[] { "Tasks", "TABLE", "The Tasks list" }, new[] { tables[0], tables[1], tables[2] });
+                    Assert.False(tables.Read());
+                }
+                using (SharePointDataReader columns = Run(connection, "SELECT ColumnName, DataTypeName, IsKey FROM sys_tablecolumns WHERE TableName = 'Tasks'"))
+                {
+                    List<string> rows = new List<string>();
+                    while (columns.Read()) rows.Add(columns[0] + " " + columns[1] + " " + columns[2]);
+                    Assert.Equal(new[] { "ID int True", "Title varchar False", "% Complete double False", "Created datetime False" }, rows);
+                }
+            }
+        }
+
+        [Fact]
         public void AReadOnlyConnectionRunsOnlyQueries()
         {
             using (LocalSharePointServer server = TasksServer())

@@ -21,7 +21,7 @@ namespace ODataProvider
 	/// GetListItems with the CAML the query builder makes of the WHERE and ORDER BY, page by page of
 	/// PageSize items). What the CAML does not carry is filtered here; the select list picks the
 	/// columns. The connection's URL, User, Password, Auth Scheme, Timeout and proxy settings
-	/// configure each request.
+	/// configure each request. The sys_ tables are the connection's metadata (MetadataDataAccess).
 	/// </summary>
 	internal sealed class SharePointDataAccess : ProxyIDataAccess
 	{
@@ -75,6 +75,10 @@ namespace ODataProvider
 				throw ErrorFactory2.e("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
 			}
 			string table = ColumnInfoFactory.W(select.GetTable().GetName());
+			if (table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+			{
+				return new MetadataDataAccess(connection).ExecuteQuery(query, parameters, behavior);
+			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
 			if (StringHelper.sN(table, ListsView))
