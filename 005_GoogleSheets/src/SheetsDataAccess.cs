@@ -146,6 +146,9 @@ namespace GoogleSheets {
 				// The arguments written in the EXEC statement ([@]name = value) are inputs too.
 				foreach (SqlColumn argument in query.GetExec().GetColumns())
 					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
+				// An input the procedure declares with a default and is not given takes its default.
+				foreach (JsonWriter declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
+					if (StringHelper.K(declared.Hr("info:type"), "input") && !ErrorContext.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
 			string table = query.GetStatement().GetTableName();

@@ -61,6 +61,25 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>DownloadDocument exports a spreadsheet in the procedure's default format and gives the file as base64, its default encoding.</summary>
+		[Fact]
+		public void DownloadDocumentExportsTheSpreadsheet() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files/" + Id + "/export?") ? "PK-xlsx-bytes" :
+				target.StartsWith("/drive/v3/files/" + Id + "?") ? "{\"id\":\"" + Id + "\",\"mimeType\":\"application/vnd.google-apps.spreadsheet\"}" : null)) {
+				DataConnectionCore connection = Connect(server);
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "EXEC DownloadDocument @Id = '" + Id + "'");
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(statement.ExecuteResultSet(new QueryParameterCollection()), "DownloadDocument", 0));
+
+				string export = server.Requests.Single(r => r.Contains("/export?"));
+				Assert.Contains("mimeType=" + Uri.EscapeDataString("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"), export);
+				Assert.Equal(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("PK-xlsx-bytes")), table.Rows[0]["FileData"]);
+				Assert.Equal("TRUE", table.Rows[0]["Success"]);
+			}
+		}
+
 		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>
