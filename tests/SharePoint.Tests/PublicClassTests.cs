@@ -161,6 +161,22 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void TheListsAreFilteredAndOrderedAsAsked()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            {
+                server.Lists["Tickets"] = new List<Dictionary<string, string>>();
+                using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+                using (SharePointDataReader reader = Run(connection, "SELECT Title FROM Lists WHERE Title LIKE 'T%' ORDER BY Title DESC"))
+                {
+                    List<object> titles = new List<object>();
+                    while (reader.Read()) titles.Add(reader["Title"]);
+                    Assert.Equal(new object[] { "Tickets", "Tasks" }, titles);
+                }
+            }
+        }
+
+        [Fact]
         public void SelectOnAListSendsTheCamlOfItsWhereAndFiltersWhatTheCamlCannotCarry()
         {
             using (LocalSharePointServer server = TasksServer())

@@ -85,6 +85,7 @@ namespace ODataProvider
 			{
 				columns = ListsColumns();
 				rows = ListsRows();
+				rows = Order(rows, select);
 			}
 			else
 			{
@@ -98,6 +99,35 @@ namespace ODataProvider
 				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			return new RowsResultSet(Project(select, columns), rows.ToArray());
+		}
+
+		/// <summary>The rows in the order the ORDER BY gives (the lists, which GetListCollection gives unordered).</summary>
+		private static List<BuilderState> Order(List<BuilderState> rows, SqlQueryStatement select)
+		{
+			SqlCollection<SqlOrderSpec> order = select.GetOrderBy();
+			if (order == null || order.Size() == 0) return rows;
+			List<BuilderState> sorted = new List<BuilderState>(rows);
+			Comparison<BuilderState> compare = (a, b) =>
+			{
+				foreach (SqlOrderSpec spec in order)
+				{
+					SqlColumn column = spec.GetExpr() as SqlColumn;
+					if (column == null) continue;
+					object x = a.Dk(column.GetColumnName()), y = b.Dk(column.GetColumnName());
+					int result = x == null ? (y == null ? 0 : -1) : y == null ? 1 : ComparisonHelper.Order(x, y);
+					if (result != 0) return spec.GetOrder() == SortOrder.Desc ? -result : result;
+				}
+				return 0;
+			};
+			// A stable sort: rows that compare equal keep the order the site gave them.
+			for (int i = 1; i < sorted.Count; i++)
+			{
+				BuilderState row = sorted[i];
+				int j = i - 1;
+				while (j >= 0 && compare(sorted[j], row) > 0) { sorted[j + 1] = sorted[j]; j--; }
+				sorted[j + 1] = row;
+			}
+			return sorted;
 		}
 
 		/// <summary>The columns the select list names (all for *), as the list's columns describe them.</summary>
