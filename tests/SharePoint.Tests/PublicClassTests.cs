@@ -145,7 +145,7 @@ namespace SharePoint.Tests
         }
 
         [Fact]
-        public void AListIsReadPageByPage()
+        public void AListIsReadPageByPageAndCutToItsTop()
         {
             using (LocalSharePointServer server = TasksServer())
             using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server) + "Page Size=2;"))
@@ -157,6 +157,14 @@ namespace SharePoint.Tests
                 Assert.Equal(3, server.Requests.Count);
                 Assert.Contains("<rowLimit>2</rowLimit>", server.Requests[1].Body);
                 Assert.Contains("<Paging ListItemCollectionPositionNext=\"Paged=TRUE&amp;p_ID=2\" />", server.Requests[2].Body);
+            }
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            using (SharePointDataReader reader = Run(connection, "SELECT TOP 2 ID FROM [Tasks]"))
+            {
+                Assert.True(reader.Read() && reader.Read());
+                Assert.Equal(2, reader["ID"]);
+                Assert.False(reader.Read());
             }
         }
 

@@ -98,6 +98,11 @@ namespace ODataProvider
 				SqlExpression criteria = select.GetCriteria();
 				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
 			}
+			int offset = Math.Max(select.GetOffset(), 0), limit = select.GetLimit();
+			if (offset > 0 || limit >= 0)
+			{
+				rows = rows.GetRange(Math.Min(offset, rows.Count), limit >= 0 ? Math.Min(limit, Math.Max(rows.Count - offset, 0)) : Math.Max(rows.Count - offset, 0));
+			}
 			return new RowsResultSet(Project(select, columns), rows.ToArray());
 		}
 
