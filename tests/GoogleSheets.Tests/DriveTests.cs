@@ -81,6 +81,21 @@ namespace GoogleSheets.Tests {
 		}
 
 		[Fact]
+		public void TheSpreadsheetsTableListsTheDriveFilesOfTheSpreadsheetType() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target => target.StartsWith("/drive/v3/files?") ? Files : null)) {
+				DataConnectionCore connection = Connect(server);
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "SELECT * FROM Spreadsheets");
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(statement.ExecuteResultSet(new QueryParameterCollection()), "Spreadsheets", 0));
+
+				Assert.Contains("q=" + Uri.EscapeDataString("mimeType='application/vnd.google-apps.spreadsheet'"), server.Requests.Single());
+				Assert.Equal(Id, table.Rows[0]["Id"]);
+				Assert.Equal("Budget", table.Rows[0]["Name"]);
+			}
+		}
+
+		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>
 				target.StartsWith("/drive/v3/files?") ? "{\"id\":\"1Newxxxxx\",\"name\":\"Plan\"}" : null)) {

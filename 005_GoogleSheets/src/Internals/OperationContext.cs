@@ -180,7 +180,9 @@ namespace GoogleSheets {
 
 	/// <summary>
 	/// The operation a schema script calls by name (EXECUTEOPERATION): the input's Operation names
-	/// the sheet procedure or sign-in step to run; PrepareRequest adjusts the request first, and
+	/// the sheet procedure, Drive procedure or sign-in step to run (the Drive operations whose class
+	/// is not in the part, googledriveUploadFile and googledriveUpdateResource, are not supported;
+	/// DeleteSpreadsheet's SpreadsheetId is the Id of the Drive file, the Spreadsheets table lists the Drive files of the spreadsheet type); PrepareRequest adjusts the request first, and
 	/// each record the step gives goes through PrepareRecord before it is pushed.
 	/// </summary>
 	internal class SheetsOperation : IApiMethod {
@@ -221,6 +223,9 @@ namespace GoogleSheets {
 					request.YT("Id", request.Hr("SpreadsheetId"));
 					return new DeleteResourceOperation();
 				case "googledrivedownloadfile": return new DownloadFileOperation();
+				case "googledrivelistspreadsheets":
+					request.YT("Query", "mimeType='application/vnd.google-apps.spreadsheet'");
+					return new ListResourcesOperation();
 			}
 			return null;
 		}
