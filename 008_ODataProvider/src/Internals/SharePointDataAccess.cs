@@ -79,6 +79,10 @@ namespace ODataProvider
 			{
 				return new MetadataDataAccess(connection).ExecuteQuery(query, parameters, behavior);
 			}
+			if (select.IsJoinQuery() || (select.GetGroupBy() != null && select.GetGroupBy().Size() > 0))
+			{
+				throw ErrorFactory2.e("ExecutionException", "Joins and GROUP BY are not evaluated here: {0}", query.GetQuery().GetOriginal());
+			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
 			if (StringHelper.sN(table, ListsView))
