@@ -20,12 +20,12 @@ namespace GoogleSheets {
 	/// come from LISTCOLUMNS, and a statement on a sheet runs the operation of its kind (SELECT,
 	/// INSERT, UPDATE, DELETE). The connector's own tables and procedures (SchemaRegistry) run
 	/// their script: the part for the statement's method is read in order, mirorel:set puts an
-	/// input, mirorel:call runs the operation named by op, whose rows are the result. The input of
+	/// input, mirorel:call (or a mirorel:push naming an op) runs the operation named by op, whose rows are the result. The input of
 	/// an operation holds the connection's settings, the statement's equality criteria and the
 	/// procedure's parameters; the context shares the connection, the statement and a state store.
 	/// </summary>
 	internal class SheetsDataAccess : ProxyIDataAccess {
-		private static readonly Regex Step = new Regex("<mirorel:(set|call)\\s([^>]*?)/?>", RegexOptions.Singleline);
+		private static readonly Regex Step = new Regex("<mirorel:(set|call|push)\\s([^>]*?)/?>", RegexOptions.Singleline);
 		private static readonly Regex Pair = new Regex("([\\w:#.]+)\\s*=\\s*(?:\"([^\"]*)\"|'([^']*)')", RegexOptions.Singleline);
 		private readonly ConnectionHandle connection;
 		private readonly SchemaRegistry scripts = SchemaRegistry.ForGoogleSheets();
@@ -206,7 +206,7 @@ namespace GoogleSheets {
 					string setValue;
 					a.TryGetValue("value", out setValue);
 					if (!value.StartsWith("_input.") || ErrorContext.fY(input.Hr(name))) input.YT(name, setValue ?? "");
-				} else if (step.Groups[1].Value == "call" && a.TryGetValue("op", out value)) {
+				} else if (step.Groups[1].Value != "set" && a.TryGetValue("op", out value)) {
 					rows.AddRange(Run(OperationKey(value), Copy(input), query));
 				}
 			}

@@ -161,6 +161,20 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
+	/// ClearMetadataCache (SYS_CLEARMETADATACACHE): the metadata the connections of this
+	/// connection's settings share is forgotten, and so is the connection's own; the next question
+	/// asks the service again. The whole entry goes, whatever CacheType and Name say.
+	/// </summary>
+	internal class ClearMetadataCacheOperation : IApiMethod {
+		public void Execute(IRequestContext context) {
+			ConnectionHandle connection = context.Hb("connection") as ConnectionHandle;
+			if (connection != null) connection.ClearMetadataCache();
+			context.ar("Success", "true");
+			context.le();
+		}
+	}
+
+	/// <summary>
 	/// CreateSchema: writes the schema file of a table (its columns as attr elements, and the
 	/// operations its statements call) to FileName; Result tells Success.
 	/// </summary>

@@ -357,6 +357,7 @@ namespace GoogleSheets {
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.TESTCONNECTION", typeof(TestConnectionOperation));
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.LISTSHEETS", typeof(ListSpreadsheetsOperation2));
             operations.R("COREOPS.CREATESCHEMA", typeof(CreateSchemaOperation));
+            operations.R("COREOPS.CLEARMETADATACACHE", typeof(ClearMetadataCacheOperation));
 
             // Registers EFFECTIVEFORMATBACKGROUNDCOLOR, the function that SelectOperation looks
             // for to switch to grid-data reads.

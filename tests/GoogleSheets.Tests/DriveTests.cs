@@ -95,6 +95,23 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>SYS_CLEARMETADATACACHE forgets the shared metadata: the next connection of the same settings lists its tables from the service again.</summary>
+		[Fact]
+		public void ClearingTheMetadataCacheListsTablesFromTheServiceAgain() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? Files :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				DataConnectionCore connection = Connect(server);
+				connection.GetTables(null, null, null);
+				int listings = server.Requests.Count(r => r.StartsWith("GET /drive/v3/files?"));
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "EXEC SYS_CLEARMETADATACACHE").ExecuteResultSet(new QueryParameterCollection());
+				Connect(server).GetTables(null, null, null);
+
+				Assert.Equal(listings + 1, server.Requests.Count(r => r.StartsWith("GET /drive/v3/files?")));
+			}
+		}
+
 		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>

@@ -198,6 +198,13 @@ namespace GoogleSheets {
 			return text.ToString();
 		}
 
+		/// <summary>Forgets the shared metadata of these settings and the chain's own.</summary>
+		public void ClearMetadataCache() {
+			CachingDataAccess cache = Metadata() as CachingDataAccess;
+			if (cache != null) cache.RefreshCacheEntry();
+			GetDataAccess().Reset();
+		}
+
 		/// <summary>The metadata of the chain through the metadata cache the connections of the same settings share.</summary>
 		private IDataAccess Metadata() {
 			if (metadataAccess == null) metadataAccess = new CachingDataAccess(this, GetDataAccess());
