@@ -184,8 +184,8 @@ namespace GoogleSheets {
 		/// <summary>A setting as a whole number, or the default.</summary>
 		public int K(string name, int defaultValue) { return GetConnectionPropertyAsInt(name, defaultValue); }
 
-		/// <summary>A setting's value.</summary>
-		public object C(string name) { return GetConnectionProperty(name); }
+		/// <summary>A setting's value ("" when it has none).</summary>
+		public object C(string name) { return GetConnectionProperty(name) ?? ""; }
 
 		/// <summary>The settings of the connection as one text (name=value;...), the key the metadata cache shares entries by.</summary>
 		public string L(bool includeSecrets) {
