@@ -102,10 +102,14 @@ namespace ODataProvider
     {
     }
 
-    /// <summary>Named string properties, as a connection pool receives them.</summary>
-    public class NameValueStore : Dictionary<string, string>
+    /// <summary>Named properties (texts, indexes, objects), as a connection pool receives them; names without regard to case.</summary>
+    public class NameValueStore : Dictionary<string, object>
     {
         public NameValueStore() : base(StringComparer.OrdinalIgnoreCase)
+        {
+        }
+
+        public NameValueStore(int capacity) : base(capacity, StringComparer.OrdinalIgnoreCase)
         {
         }
     }
