@@ -64,10 +64,7 @@ namespace RssDataProvider
         /// <summary>The message of an exception (its type when it has none).</summary>
         public static string Ag(Exception e) => IsNullOrEmpty(e.Message) ? e.GetType().Name : e.Message;
         public static string GetMessage(Exception e) => Ag(e);
-        public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
         public static string CheckNull(string s) => s ?? "";
-        /// <summary>The place of a name in a list, ignoring case, or -1.</summary>
-        public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
         public static string[] ConvertToStringArray(string s, char separator) => s == null ? new string[0] : s.Split(separator);
 
         /// <summary>
