@@ -29,11 +29,34 @@ namespace ODataProvider
 	/// <summary>A list of values (names, row values) read by position.</summary>
 	internal class EventQueue : List<object>
 	{
+		public EventQueue() { }
+
+		public EventQueue(int capacity) : base(capacity) { }
+
 		/// <summary>The number of entries.</summary>
 		public int F() { return this.Count; }
 
 		/// <summary>The entry at the index.</summary>
 		public object vJ(int index) { return this[index]; }
+
+		/// <summary>The entry at the index.</summary>
+		public object vS(int index) { return this[index]; }
+
+		/// <summary>The last entry.</summary>
+		public object b() { return this[this.Count - 1]; }
+
+		/// <summary>Puts the value at the index.</summary>
+		public void h(object value, int index) { this[index] = value; }
+
+		/// <summary>Adds all entries of the other list.</summary>
+		public void vv(EventQueue other) { this.AddRange(other); }
+
+		/// <summary>Sets the number of entries: cuts the list or fills it with nulls.</summary>
+		public void vQ(int count)
+		{
+			if (count < this.Count) this.RemoveRange(count, this.Count - count);
+			while (this.Count < count) this.Add(null);
+		}
 	}
 
 	/// <summary>The key walks and reads the part calls on the engine's maps and lists.</summary>
@@ -48,12 +71,18 @@ namespace ODataProvider
 		/// <summary>The value under the name, or null.</summary>
 		public static object r(this NameValueStore store, string name)
 		{
-			string value;
+			object value;
 			return store.TryGetValue(name, out value) ? value : null;
 		}
 
 		/// <summary>Puts the value under the name.</summary>
-		public static void s(this NameValueStore store, string name, string value) { store[name] = value; }
+		public static void s(this NameValueStore store, string name, object value) { store[name] = value; }
+
+		/// <summary>The number of names.</summary>
+		public static int e(this NameValueStore store) { return store.Count; }
+
+		/// <summary>Whether the name stands in the store.</summary>
+		public static bool Contains(this NameValueStore store, string name) { return store.ContainsKey(name); }
 
 		/// <summary>The entries of the list.</summary>
 		public static ColumnEnumerator<T> b<T>(this ValueList<T> list) { return new ColumnEnumerator<T>(list); }

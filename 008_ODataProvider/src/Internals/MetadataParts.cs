@@ -224,7 +224,7 @@ namespace ODataProvider
 		public ArgumentWrapper(PropertyBag bag)
 		{
 			this.bag = bag;
-			foreach (KeyValuePair<string, string> value in bag) AI(value.Key, value.Value);
+			foreach (KeyValuePair<string, object> value in bag) AI(value.Key, value.Value == null ? null : value.Value.ToString());
 		}
 
 		public PropertyBag O() { return bag; }
@@ -469,7 +469,7 @@ namespace ODataProvider
 			SharePointProvider.RequestParameters info = new SharePointProvider.RequestParameters();
 			if (!StringHelper.GD(extra))
 			{
-				foreach (KeyValuePair<string, string> pair in ColumnProvider.O(extra)) info.Add(pair.Key, pair.Value);
+				foreach (KeyValuePair<string, object> pair in ColumnProvider.O(extra)) info.Add(pair.Key, (string)pair.Value);
 			}
 			if (extraInfo != null)
 			{

@@ -330,27 +330,8 @@ namespace ODataProvider
 
 	internal static class XmlTextParserExtensions
 	{
-		private static readonly System.Text.RegularExpressions.Regex reference = new System.Text.RegularExpressions.Regex("&(#x[0-9a-fA-F]+|#[0-9]+|lt|gt|amp|quot|apos);");
-
-		/// <summary>A value with its XML character and entity references replaced by their characters.</summary>
-		public static string ResolveValue(this XmlTextParser parser, string value)
-		{
-			if (value == null) return null;
-			return reference.Replace(value, delegate (System.Text.RegularExpressions.Match m)
-			{
-				string name = m.Groups[1].Value;
-				switch (name)
-				{
-					case "lt": return "<";
-					case "gt": return ">";
-					case "amp": return "&";
-					case "quot": return "\"";
-					case "apos": return "'";
-				}
-				int code = name.StartsWith("#x") ? Convert.ToInt32(name.Substring(2), 16) : int.Parse(name.Substring(1));
-				return char.ConvertFromUtf32(code);
-			});
-		}
+		/// <summary>Reads or writes a setting of the parser given as "Name" or "Name=value" (MetadataReader.ConvertValue).</summary>
+		public static string ResolveValue(this XmlTextParser parser, string setting) { return parser.Config(setting); }
 	}
 }
 

@@ -157,8 +157,27 @@ namespace ODataProvider
 
 	internal static partial class StringHelper
 	{
+		private static readonly System.Text.RegularExpressions.Regex reference = new System.Text.RegularExpressions.Regex("&(#x[0-9a-fA-F]+|#[0-9]+|lt|gt|amp|quot|apos);");
+
 		/// <summary>A text with its XML character and entity references replaced by their characters.</summary>
-		public static string bE(string text) { return XmlTextParserExtensions.ResolveValue(null, text); }
+		public static string bE(string text)
+		{
+			if (text == null) return null;
+			return reference.Replace(text, delegate (System.Text.RegularExpressions.Match m)
+			{
+				string name = m.Groups[1].Value;
+				switch (name)
+				{
+					case "lt": return "<";
+					case "gt": return ">";
+					case "amp": return "&";
+					case "quot": return "\"";
+					case "apos": return "'";
+				}
+				int code = name.StartsWith("#x") ? Convert.ToInt32(name.Substring(2), 16) : int.Parse(name.Substring(1));
+				return char.ConvertFromUtf32(code);
+			});
+		}
 	}
 
 	internal static partial class TextHelper
@@ -244,6 +263,22 @@ namespace ODataProvider
 		{
 			object value = GetObject(name);
 			return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+		}
+
+		private BuilderState output = new BuilderState();
+		private readonly ValueList<BuilderState> rows = new ValueList<BuilderState>();
+
+		/// <summary>A new item.</summary>
+		public BuilderState Qo() { return new BuilderState(); }
+
+		/// <summary>The output item the operation fills.</summary>
+		public BuilderState Qk() { return this.output; }
+
+		/// <summary>Pushes the output item as a row of the result; the next output item starts empty.</summary>
+		public void Qy()
+		{
+			this.rows.Add(this.output);
+			this.output = new BuilderState();
 		}
 	}
 

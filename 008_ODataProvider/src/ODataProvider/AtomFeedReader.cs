@@ -33,7 +33,7 @@ namespace ODataProvider
 			this.FinishRow();
 		}
 
-		public new void HandleStartElement(string namespaceURI, string localName, string qName, bool attrs)
+		public new void OnStartElement(string namespaceURI, string localName, string qName, bool attrs)
 		{
 			if (localName.Equals("link"))
 			{
@@ -59,7 +59,7 @@ namespace ODataProvider
 				nullAfterLastNextLink = false;
 			}
 
-			base.HandleStartElement(namespaceURI, localName, qName, attrs);
+			base.OnStartElement(namespaceURI, localName, qName, attrs);
 		}
 
 		protected internal override void AddValue(string nodeName, string nodeValue)

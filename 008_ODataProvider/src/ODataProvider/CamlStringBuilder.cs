@@ -5,6 +5,18 @@ namespace ODataProvider
 	{
 		private TextBuffer text = new TextBuffer();
 
+		public CamlStringBuilder() { }
+
+		public CamlStringBuilder(int capacity) { }
+
+		public CamlStringBuilder(string value) { this.vQ(value); }
+
+		/// <summary>Appends the number.</summary>
+		public CamlStringBuilder vQ(int value) { return this.vQ(value.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+
+		/// <summary>Cuts the text to the length.</summary>
+		public void V(int length) { this.text.SetLength(length); }
+
 		/// <summary>Appends text.</summary>
 		public CamlStringBuilder vQ(string value)
 		{

@@ -27,7 +27,7 @@ namespace ODataProvider {
   public override void SetPathMap(NameValueStore map) {
    throw new CompileException("XmlStreamFlatten","ElementMap is not available here.  Please use XmlStream, XmlStreamIndexed or XmlStreamAggregates");
   }
-  public override void StartElement(string uri, string name, string qualifiedName, bool isEmpty) {
+  public override void OnStartElement(string uri, string name, string qualifiedName, bool isEmpty) {
    if (Error!=null) {
     return;
    }
@@ -36,7 +36,7 @@ namespace ODataProvider {
    if (hasRootPath&&!outputBuffer.IsActive()&&pathBuilder.Length()==0) {
     currentRecord=currentRecord.AddChildRecord("/","");
    }
-   base.StartElement(uri,name,qualifiedName,isEmpty);
+   base.OnStartElement(uri,name,qualifiedName,isEmpty);
    if (!outputBuffer.IsActive()) {
     return;
    }
@@ -60,7 +60,7 @@ namespace ODataProvider {
     Error=ex;
    }
   }
-  public override void EndElement(string uri, string name, string qualifiedName, bool isEmpty) {
+  public override void OnEndElement(string uri, string name, string qualifiedName, bool isEmpty) {
    if (Error!=null) {
     return;
    }
@@ -77,7 +77,7 @@ namespace ODataProvider {
       currentRecord=currentRecord.GetParent();
      }
     }
-    base.EndElement(uri,name,qualifiedName,isEmpty);
+    base.OnEndElement(uri,name,qualifiedName,isEmpty);
    }
    catch(System.Exception ex) {
     Error=ex;

@@ -100,14 +100,14 @@ namespace ODataProvider {
 		public sealed class PathStack {
 			private string[] names = new string[16];
 			private int[] counts = new int[16];
-			private ObjectList[] seenNames = new ObjectList[16];
-			private ObjectList[] seenCounts = new ObjectList[16];
+			private ObjectList2[] seenNames = new ObjectList2[16];
+			private ObjectList2[] seenCounts = new ObjectList2[16];
 			private int capacity = 16;
 			private int size = 0;
 			public void Push(string name) {
 				string[] newNames;
 				int[] newCounts;
-				ObjectList[] newSeenNames, newSeenCounts;
+				ObjectList2[] newSeenNames, newSeenCounts;
 				int count, index;
 				if (this.size == this.capacity) {
 					this.capacity *= 2;
@@ -117,10 +117,10 @@ namespace ODataProvider {
 					newCounts = new int[this.capacity];
 					ArrayHelper.t(this.counts, 0, newCounts, 0, this.size);
 					this.counts = newCounts;
-					newSeenNames = new ObjectList[this.capacity];
+					newSeenNames = new ObjectList2[this.capacity];
 					ArrayHelper.t(this.seenNames, 0, newSeenNames, 0, this.size);
 					this.seenNames = newSeenNames;
-					newSeenCounts = new ObjectList[this.capacity];
+					newSeenCounts = new ObjectList2[this.capacity];
 					ArrayHelper.t(this.seenCounts, 0, newSeenCounts, 0, this.size);
 					this.seenCounts = newSeenCounts;
 				}
@@ -128,8 +128,8 @@ namespace ODataProvider {
 				// repeated siblings go on counting. Pop clears the list one level below the new
 				// top.
 				if (this.seenNames[this.size] == null) {
-					this.seenNames[this.size] = new ObjectList();
-					this.seenCounts[this.size] = new ObjectList();
+					this.seenNames[this.size] = new ObjectList2();
+					this.seenCounts[this.size] = new ObjectList2();
 				}
 				count = 0;
 				index = this.seenNames[this.size].IndexOf(name);

@@ -50,7 +50,7 @@ namespace ODataProvider {
 		/// Errors are captured in Error rather than thrown, so once one is set every later callback
 		/// does nothing.
 		/// </summary>
-		public override void StartElement(string namespaceUri, string elementName, string qualifiedName, bool isEmpty) {
+		public override void OnStartElement(string namespaceUri, string elementName, string qualifiedName, bool isEmpty) {
 			if (Error != null) {
 				return;
 			}
@@ -58,7 +58,7 @@ namespace ODataProvider {
             // H holds the path as it was before the base call extends it; it is compared below to
             // decide whether the sibling index goes into the path.
             H = pathBuilder.ToString();
-            base.StartElement(namespaceUri, elementName, qualifiedName, isEmpty);
+            base.OnStartElement(namespaceUri, elementName, qualifiedName, isEmpty);
 			if (outputBuffer.V()) {
 				try {
 					// A longer indexed path means the element is nested below the output root. At
@@ -89,12 +89,12 @@ namespace ODataProvider {
 			}
 		}
 
-		public override void EndElement(string namespaceUri, string elementName, string qualifiedName, bool isEmpty) {
+		public override void OnEndElement(string namespaceUri, string elementName, string qualifiedName, bool isEmpty) {
 			if (Error != null) {
 				return;
 			}
 			try {
-				base.EndElement(namespaceUri, elementName, qualifiedName, isEmpty);
+				base.OnEndElement(namespaceUri, elementName, qualifiedName, isEmpty);
 				// Pops the segment pushed in StartElement, keeping the indexed path in step with
 				// element depth.
 				PopIndexedPath();

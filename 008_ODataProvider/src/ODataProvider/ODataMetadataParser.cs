@@ -115,7 +115,7 @@ namespace ODataProvider
 				}
 				else
 				{
-					parseError=ErrorFactory3.N("500","Invalid XML markup. Expected xml, but instead found [{0}].",payloadFormat);
+					parseError=ErrorFactory2.e("500","Invalid XML markup. Expected xml, but instead found [{0}].",payloadFormat);
 				}
 			}
 		}
@@ -373,38 +373,38 @@ namespace ODataProvider
 			string result=name;
 			return result;
 		}
-		public void SetAnnotationValue(string value)
+		public void OnCharacters(string value)
 		{
 			annotationValue=value;
 		}
-		public void OnUnknownDeclaration(string value)
+		public void OnMeta(string value)
 		{
 		}
 		public void OnProcessingInstruction(string value)
 		{
 		}
-		public void OnIndexedValue(int index,string value)
+		public void OnError(int index,string value)
 		{
 		}
-		public void OnNamespaceList(string name,string[] values)
+		public void OnEvalEntity(string name,string[] values)
 		{
 		}
-		public void OnTextValue(string value)
+		public void OnEndPrefixMapping(string value)
 		{
 		}
-		public void OnCommentText(string value)
+		public void OnComment(string value)
 		{
 		}
-		public void OnEntityValue(string value)
+		public void OnIgnorableWhitespace(string value)
 		{
 		}
-		public void OnPrefixMapping(string prefix,string uri)
+		public void OnStartPrefixMapping(string prefix,string uri)
 		{
 		}
-		public void OnEntityReference(string name,string value)
+		public void OnSpecialSection(string name,string value)
 		{
 		}
-		public void OnElementStart(string namespaceUri,string localName,string elementName,bool isEmpty)
+		public void OnStartElement(string namespaceUri,string localName,string elementName,bool isEmpty)
 		{
 			try
 			{
@@ -812,7 +812,7 @@ namespace ODataProvider
 				parseError=ex;
 			}
 		}
-		public void OnElementEnd(string namespaceUri,string localName,string elementName,bool isEmpty)
+		public void OnEndElement(string namespaceUri,string localName,string elementName,bool isEmpty)
 		{
 			try
 			{

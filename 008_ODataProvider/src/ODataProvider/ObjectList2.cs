@@ -19,6 +19,12 @@ namespace ODataProvider
 		/// <summary>The number of entries.</summary>
 		public int F() { return this.Count; }
 
+		/// <summary>The number of entries.</summary>
+		public int h() { return this.Count; }
+
+		/// <summary>The entry at the index.</summary>
+		public object l(int index) { return this[index]; }
+
 		/// <summary>The entry at the index.</summary>
 		public object O(int index) { return this[index]; }
 

@@ -324,7 +324,7 @@ namespace ODataProvider
         }
 
         /// <summary>
-        /// The "type" value is the attribute's namespace, and the description below is its prefix.
+        /// The "type" value is the attribute's namespace, and the description below is its value.
         /// </summary>
         public String GetTypeB(int i)
         {
@@ -334,7 +334,7 @@ namespace ODataProvider
 
         public String GetDescriptionB(int i)
         {
-            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetPrefix();
+            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetValue();
             return strData;
         }
 

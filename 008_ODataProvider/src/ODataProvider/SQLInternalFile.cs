@@ -138,7 +138,7 @@ namespace ODataProvider
          }
 
          // The error is stored rather than thrown, and it is raised later by FlushEntries.
-         exception = ErrorFactory3.N("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
+         exception = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
       }
 
       public string GetFeedMarkup()
@@ -326,7 +326,7 @@ namespace ODataProvider
          }
       }
 
-      public void ReadText(string s)
+      public void OnCharacters(string s)
       {
          try
          {
@@ -353,31 +353,31 @@ namespace ODataProvider
       {
       }
 
-      public void OnDeclaration(int n, string s)
+      public void OnError(int n, string s)
       {
       }
 
-      public void OnAttributeList(string s, string[] values)
+      public void OnEvalEntity(string s, string[] values)
       {
       }
 
-      public void OnEvdefen(string s)
+      public void OnMeta(string s)
       {
       }
 
-      public void OnProcessing(string s)
+      public void OnProcessingInstruction(string s)
       {
       }
 
-      public void OnSpecialChar(string s)
+      public void OnIgnorableWhitespace(string s)
       {
       }
 
-      public void OnNamespace(string s1, string s2)
+      public void OnStartPrefixMapping(string s1, string s2)
       {
       }
 
-      public void OnAttribute(string s1, string s2)
+      public void OnSpecialSection(string s1, string s2)
       {
       }
 
@@ -668,7 +668,7 @@ namespace ODataProvider
          return tagname;
       }
 
-      public void OnText(string s)
+      public void OnEndPrefixMapping(string s)
       {
       }
 

@@ -227,6 +227,12 @@ namespace ODataProvider
 
 		/// <summary>A cache connection string with its password hidden.</summary>
 		public static string Ud(string connectionString, bool unused) { return jy(connectionString, unused, new string[] { "pwd" }); }
+
+		/// <summary>The parts of the text between the separators (empty parts kept).</summary>
+		public static string[] sZ(string text, string separator) { return text.Split(new string[] { separator }, StringSplitOptions.None); }
+
+		/// <summary>A name read from XML, its _xHHHH_ escapes (characters an XML name cannot hold) decoded.</summary>
+		public static string Gz(string name) { return System.Xml.XmlConvert.DecodeName(name); }
 	}
 
 	/// <summary>More text helpers of the part.</summary>
@@ -243,6 +249,9 @@ namespace ODataProvider
 
 		/// <summary>The part of the text from start up to (not including) end.</summary>
 		public static string a(string text, int start, int end) { return text.Substring(start, end - start); }
+
+		/// <summary>The text of the builder from start on.</summary>
+		public static string b(CamlStringBuilder text, int start) { return text.ToString().Substring(start); }
 	}
 
 	/// <summary>The provider's SQL options (DbOptions), as the connections configure them.</summary>

@@ -33,7 +33,7 @@ namespace ODataProvider {
 		protected internal string currentPath;
 
 		/// <summary>
-		/// The xpath of the current value group. Set in HandleStartElement and cleared in HandleEndElement. 
+		/// The xpath of the current value group. Set in OnStartElement and cleared in OnEndElement. 
 		/// </summary>
 		protected internal string valueGroupPath;
 
@@ -72,11 +72,11 @@ namespace ODataProvider {
 
 		protected internal StringDictionary<string, ItemCollection<string>> pendingValues = new StringDictionary<string, ItemCollection<string>>();
 
-		private ObjectList rootPaths = new ObjectList();
+		private ObjectList2 rootPaths = new ObjectList2();
 
-		private ObjectList excludedPaths = new ObjectList();
+		private ObjectList2 excludedPaths = new ObjectList2();
 
-		private ObjectList wildcardRootPaths = new ObjectList();
+		private ObjectList2 wildcardRootPaths = new ObjectList2();
 
 		private string valueSeparator = ",";
 
@@ -321,7 +321,7 @@ namespace ODataProvider {
 			// A markup type that has been set but does not contain "xml" is rejected before any
 			// parsing.
 			if (expectedRoot != null && !expectedRoot.Contains("xml")) {
-				throw ErrorFactory3.N("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
+				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
 			}
 			try {
 				xmlReader.WriteChars(buffer, offset, count);
@@ -330,7 +330,7 @@ namespace ODataProvider {
 				// Parser errors that mention invalid XML are rephrased for the caller. Other
 				// errors are wrapped with the same code.
 				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory3.N("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
 				}
 				else {
 					throw new CompileException("500", StringHelper.WL(ex));
@@ -346,14 +346,14 @@ namespace ODataProvider {
 			ThrowParseError();
 
 			if (expectedRoot != null && !expectedRoot.Contains("xml")) {
-				throw ErrorFactory3.N("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
+				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
 			}
 			try {
 				xmlReader.SetValue(xml);
 			}
 			catch (Exception ex) {
 				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory3.N("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
 				}
 				else {
 					throw new CompileException("500", StringHelper.WL(ex));
@@ -870,7 +870,7 @@ namespace ODataProvider {
 
 		/// <summary>Appends text to the value of the current element.</summary>
 		/// <param name="text">The text.</param>
-		public void AppendValue(string text) {
+		public void OnCharacters(string text) {
 			// After the first error, further events are ignored so that the first error is the one
 			// reported.
 			if (parseError != null) {
@@ -891,7 +891,7 @@ namespace ODataProvider {
 		/// <param name="localName">The tag name; any prefix is removed.</param>
 		/// <param name="qualifiedName">The tag name with the prefix.</param>
 		/// <param name="isEmpty">True if this is a self-closing (empty) element tag.</param>
-		public void HandleStartElement(string name, string localName, string qualifiedName, bool isEmpty) {
+		public void OnStartElement(string name, string localName, string qualifiedName, bool isEmpty) {
 			if (parseError != null) {
 				return; // Will get thrown in the consumer.
 			}
@@ -1094,7 +1094,7 @@ namespace ODataProvider {
 		/// <param name="localName">The tag name; any prefix is removed.</param>
 		/// <param name="qualifiedName">The tag name with the prefix.</param>
 		/// <param name="isEmpty">True if this is a self-closing (empty) element tag.</param>
-		public void HandleEndElement(string name, string localName, string qualifiedName, bool isEmpty) {
+		public void OnEndElement(string name, string localName, string qualifiedName, bool isEmpty) {
 			if (parseError != null) {
 				return; // Will get thrown in the consumer.
 			}
@@ -1338,7 +1338,7 @@ namespace ODataProvider {
 		/// <summary>Appends character data to the value of the current element.</summary>
 		/// <param name="buffer">Buffer</param>
 		/// <param name="text">The character data.</param>
-		public void HandleTextValue(string buffer, string text) {
+		public void OnSpecialSection(string buffer, string text) {
 			if (parseError != null) {
 				return; // Will get thrown in the consumer.
 			}
@@ -1346,28 +1346,28 @@ namespace ODataProvider {
 		}
 
 		/// <summary>Ignored.</summary>
-		public void HandleComment(string text) {}
+		public void OnComment(string text) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleProcessingInstruction(int length, string text) {}
+		public void OnError(int length, string text) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleEntityReference(string name, string[] values) {}
+		public void OnEvalEntity(string name, string[] values) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleWhitespace(string text) {}
+		public void OnIgnorableWhitespace(string text) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleSkippedEntity(string text) {}
+		public void OnProcessingInstruction(string text) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleStartEvdeFen(string text) {}
+		public void OnMeta(string text) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleUnparsedEntity(string name, string value) {}
+		public void OnStartPrefixMapping(string name, string value) {}
 
 		/// <summary>Ignored.</summary>
-		public void HandleEndDocument(string text) {}	
+		public void OnEndPrefixMapping(string text) {}	
 
 		/// <summary>
 		/// Outside a repeating element, keeps the current value for the mapped column so it is added to

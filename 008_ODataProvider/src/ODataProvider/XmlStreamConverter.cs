@@ -11,8 +11,8 @@ namespace ODataProvider {
 		protected internal string contentType = null;
 		protected internal NameValueStore pathMap = null;
 		protected internal bool emitValues = true;
-		protected internal ObjectList rootPaths = new ObjectList();
-		protected internal ObjectList wildcardPaths = new ObjectList();
+		protected internal ObjectList2 rootPaths = new ObjectList2();
+		protected internal ObjectList2 wildcardPaths = new ObjectList2();
 		protected internal bool repeatAttributes = true;
 		private bool preserveWhitespace = true;
 		private bool addRepeatPaths = false;
@@ -92,13 +92,13 @@ namespace ODataProvider {
 			this.ThrowIfError();
 			// A null content type skips the check. Any type containing "xml" is accepted.
 			if (this.contentType != null && this.contentType.Contains("xml") == false) {
-				throw ErrorFactory3.N("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
+				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
 			}
 			try {
 				this.parser.SetValue(markup);
 			} catch (System.Exception ex) {
 				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory3.N("500", "{0} Expected xml, but could not parse the response.", StringHelper.WL(ex));
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", StringHelper.WL(ex));
 				}
 				throw new CompileException("500", StringHelper.WL(ex));
 			}
@@ -162,7 +162,7 @@ namespace ODataProvider {
 		public void SetContentType(string value) {
 			this.contentType = value;
 		}
-		public virtual void AppendText(string text) {
+		public virtual void OnCharacters(string text) {
 			if (this.Error != null) {
 				return;
 			}
@@ -172,7 +172,7 @@ namespace ODataProvider {
 				this.Error = ex;
 			}
 		}
-		public virtual void StartElement(string uri, string name, string qName, bool isEmpty) {
+		public virtual void OnStartElement(string uri, string name, string qName, bool isEmpty) {
 			if (this.Error != null) {
 				return;
 			}
@@ -271,7 +271,7 @@ namespace ODataProvider {
 				this.Error = ex;
 			}
 		}
-		public virtual void EndElement(string uri, string name, string qName, bool isEmpty) {
+		public virtual void OnEndElement(string uri, string name, string qName, bool isEmpty) {
 			if (this.Error != null) {
 				return;
 			}
@@ -349,27 +349,27 @@ namespace ODataProvider {
 			this.pathStack.Pop();
 			this.PopPath();
 		}
-		public void AppendCharacters(string name, string text) {
+		public void OnSpecialSection(string name, string text) {
 			if (this.Error != null) {
 				return;
 			}
 			this.valueBuilder.vQ(text);
 		}
-		public void OnEvdeFenStart(string text) {
+		public void OnMeta(string text) {
 		}
-		public void OnEntityReference(int type, string name) {
+		public void OnError(int type, string name) {
 		}
-		public void OnNotation(string name, string[] values) {
+		public void OnEvalEntity(string name, string[] values) {
 		}
 		public void OnComment(string text) {
 		}
-		public void OnWhitespace(string text) {
+		public void OnIgnorableWhitespace(string text) {
 		}
-		public void OnSignificantWhitespace(string text) {
+		public void OnProcessingInstruction(string text) {
 		}
-		public void OnEntityDeclaration(string name, string value) {
+		public void OnStartPrefixMapping(string name, string value) {
 		}
-		public void OnDocumentEnd(string text) {
+		public void OnEndPrefixMapping(string text) {
 		}
 		protected internal virtual void AddAttributePaths() {
 			int count = this.parser.GetCountB();
