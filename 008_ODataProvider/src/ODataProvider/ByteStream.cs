@@ -19,16 +19,16 @@ namespace ODataProvider
 		public int gC(byte[] buffer, int offset, int count) { return this.stream.Read(buffer, offset, count); }
 
 		/// <summary>Reads up to count bytes; the number read, 0 at the end.</summary>
-		public int ReadBuffer(byte[] buffer, int offset, int count) { return this.gC(buffer, offset, count); }
+		public virtual int ReadBuffer(byte[] buffer, int offset, int count) { return this.gC(buffer, offset, count); }
 
 		/// <summary>Reads into the whole buffer; the number read.</summary>
-		public int Read(byte[] buffer) { return this.gC(buffer, 0, buffer.Length); }
+		public virtual int Read(byte[] buffer) { return this.gC(buffer, 0, buffer.Length); }
 
 		/// <summary>Reads into the whole buffer; the number read.</summary>
 		public int MJ(byte[] buffer) { return this.Read(buffer); }
 
 		/// <summary>Reads a byte, -1 at the end.</summary>
-		public int ReadByte() { return this.stream.ReadByte(); }
+		public virtual int ReadByte() { return this.stream.ReadByte(); }
 
 		/// <summary>Writes count bytes.</summary>
 		public void gI(byte[] buffer, int offset, int count) { this.stream.Write(buffer, offset, count); }
@@ -36,8 +36,25 @@ namespace ODataProvider
 		/// <summary>The position.</summary>
 		public long MU() { return this.stream.Position; }
 
-		/// <summary>Moves to the position.</summary>
-		public void Seek(long position) { this.stream.Position = position; }
+		/// <summary>Skips count bytes (back when negative, on a stream that can seek); the number skipped.</summary>
+		public virtual long Seek(long count)
+		{
+			if (this.stream.CanSeek)
+			{
+				long from = this.stream.Position;
+				this.stream.Position = Math.Max(0, Math.Min(this.stream.Length, from + count));
+				return this.stream.Position - from;
+			}
+			long skipped = 0;
+			byte[] buffer = new byte[4096];
+			while (skipped < count)
+			{
+				int read = this.stream.Read(buffer, 0, (int)Math.Min(buffer.Length, count - skipped));
+				if (read <= 0) break;
+				skipped += read;
+			}
+			return skipped;
+		}
 
 		/// <summary>The bytes of a memory stream.</summary>
 		protected byte[] ToArray()
@@ -50,7 +67,7 @@ namespace ODataProvider
 		public void ME() { this.Close(); }
 
 		/// <summary>Closes the stream.</summary>
-		public void Close() { this.stream.Close(); }
+		public virtual void Close() { this.stream.Close(); }
 
 		public void Dispose() { this.Close(); }
 	}

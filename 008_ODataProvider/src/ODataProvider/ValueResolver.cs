@@ -26,6 +26,8 @@ namespace ODataProvider
             return result;
         }
 
+        string LocalizableBase.Localize(string language, string key) { return Resolve(language, key); }
+
         public static CompileException CreateException(string code, string message, params object[] args)
         {
             CompileException error = Localizer.H(Instance, code, message, args);
