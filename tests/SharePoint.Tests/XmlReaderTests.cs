@@ -35,6 +35,26 @@ namespace SharePoint.Tests
             Assert.Equal(new[] { "2", "Read" }, new[] { items[1].Dk("ID"), items[1].Dk("Title") });
         }
 
+        [Theory]
+        [InlineData("xml", "<author id=\"7\"><name>Ann</name><email>a@x</email><email>b@x</email></author>")]
+        [InlineData("json", "{\"author\":{\"name\":\"Ann\",\"email\":[\"a@x\",\"b@x\"]}}")]
+        public void AWrappedElementBecomesOneCellHoldingItsFragment(string format, string fragment)
+        {
+            NameValueStore wrappers = new NameValueStore();
+            wrappers["/feed/entry/author"] = "Author";
+            NameValueStore columns = new NameValueStore();
+            columns["/feed/entry/title"] = "Title";
+            XmlItemReader reader = new XmlItemReader(new CommandArguments());
+            reader.SetWrapperNames(wrappers);
+            reader.SetNameCase(format);
+            reader.SetRootPath(columns, "/feed/entry", false);
+            reader.FeedString("<feed><entry><title>T1</title><author id=\"7\"><name>Ann</name><email>a@x</email><email>b@x</email></author></entry></feed>");
+
+            BuilderState item = Assert.Single(reader.GetItems());
+            Assert.Equal("T1", item.Dk("Title"));
+            Assert.Equal(fragment, item.Dk("Author"));
+        }
+
         [Fact]
         public void AnAtomFeedKeepsItsNextLink()
         {

@@ -151,7 +151,7 @@ namespace ODataProvider
 				Member(json, ref first, "@" + attribute.Key);
 				Text(attribute.Value, json);
 			}
-			if (node.Text != null && (node.Attributes.Count > 0 || node.Children.Count > 0))
+			if (!string.IsNullOrEmpty(node.Text) && (node.Attributes.Count > 0 || node.Children.Count > 0))
 			{
 				Member(json, ref first, "#text");
 				Text(node.Text, json);
