@@ -99,12 +99,7 @@ namespace RssDataProvider
             {
                 return base.ExecuteQuery(sqlQuery, parameters, behavior);
             }
-            SqlSelectStatement all = new SqlSelectStatement();
-            all.SetTable(select.GetTable());
-            SqlCollection<SqlColumn> star = new SqlCollection<SqlColumn>();
-            star.Add(new SqlWildcardColumn());
-            all.SetColumns(star);
-            FeedResultSet source = (FeedResultSet)base.ExecuteQuery(new SQLQuery(new SqlParser(all), sqlQuery.GetCommandType()), parameters, behavior);
+            FeedResultSet source = (FeedResultSet)base.ExecuteQuery(new SQLQuery(InternalQueryRunner.SelectAll(select.GetTable()), sqlQuery.GetCommandType()), parameters, behavior);
 
             Dictionary<string, FeedColumn> types = new Dictionary<string, FeedColumn>(StringComparer.OrdinalIgnoreCase);
             foreach (FeedColumn c in source.Columns) types[c.Name] = c;

@@ -349,12 +349,18 @@ namespace RssDataProvider
 
         public IResultSet Query(string table)
         {
+            return connection.GetDbAccess().ExecuteQuery(new SQLQuery(SelectAll(new SqlTable(table)), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+        }
+
+        /// <summary>SELECT * FROM the table.</summary>
+        internal static SqlParser SelectAll(SqlTable table)
+        {
             SqlSelectStatement all = new SqlSelectStatement();
-            all.SetTable(new SqlTable(table));
+            all.SetTable(table);
             SqlCollection<SqlColumn> star = new SqlCollection<SqlColumn>();
             star.Add(new SqlWildcardColumn());
             all.SetColumns(star);
-            return connection.GetDbAccess().ExecuteQuery(new SQLQuery(new SqlParser(all), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+            return new SqlParser(all);
         }
     }
 

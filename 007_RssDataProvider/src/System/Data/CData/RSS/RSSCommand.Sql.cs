@@ -17,12 +17,7 @@ namespace System.Data.CData.RSS
             switch (commandType)
             {
                 case CommandType.TableDirect:
-                    SqlSelectStatement all = new SqlSelectStatement();
-                    all.SetTable(new SqlTable(commandText.Trim().Trim('[', ']')));
-                    SqlCollection<SqlColumn> star = new SqlCollection<SqlColumn>();
-                    star.Add(new SqlWildcardColumn());
-                    all.SetColumns(star);
-                    query = new SqlParser(all);
+                    query = InternalQueryRunner.SelectAll(new SqlTable(commandText.Trim().Trim('[', ']')));
                     break;
                 case CommandType.Text:
                     query = SqlParser.Parse(commandText);
