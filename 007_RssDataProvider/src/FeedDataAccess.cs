@@ -181,14 +181,9 @@ namespace RssDataProvider
             if (e is SqlValueExpression && ((SqlValueExpression)e).IsParameter() && !e.IsEvaluatable())
             {
                 string name = ((SqlValueExpression)e).GetParameterName();
-                foreach (QueryParameter p in (IEnumerable<QueryParameter>)parameters ?? new QueryParameter[0])
-                {
-                    if (StringUtil2.EqualsIgnoreCase(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':')))
-                    {
-                        return new SqlValueExpression(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
-                    }
-                }
-                throw new RSSException("Unable to bind the parameter: " + name + ".");
+                QueryParameter p = CriteriaTools.GetParameter(parameters, name);
+                if (p == null) throw new RSSException("Unable to bind the parameter: " + name + ".");
+                return new SqlValueExpression(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
             }
             if (e is SqlGeneralColumn && !e.IsEvaluatable())
             {
