@@ -8,9 +8,10 @@ using RequestParameters = SharePointProvider.RequestParameters;
 
 namespace GoogleSheets {
 	internal static partial class ConnectionHelpers {
-		/// <summary>The data-access chain of a connection: the key-filter layer over the connector's own access, the metadata tables at its bottom.</summary>
+		/// <summary>The data-access chain of a connection: the key-filter layer over the connector's own access, the metadata tables at its bottom, the enhanced SQL layer at its head when the options ask for it.</summary>
 		public static IDataAccess CreateDataAccess(IDataConnection connection, DataAccessOptions options, IDataAccess next) {
-			return new FilteredDataAccess(connection, new SheetsDataAccess(connection, next ?? new MetadataDataAccess(connection)));
+			IDataAccess chain = new FilteredDataAccess(connection, new SheetsDataAccess(connection, next ?? new MetadataDataAccess(connection)));
+			return options == DataAccessOptions.EnhancedQuery ? new EnhancedDataAccess(connection, chain) : chain;
 		}
 	}
 
@@ -162,6 +163,12 @@ namespace GoogleSheets {
 			} else {
 				if (ExecutionModes.A(behavior) && query.GetStatementType() == StatementType.SELECT)
 					return new RowResultSet(GetColumns(null, null, table), new List<JsonWriter>());
+				// The values request reads the sheet whole (LIMIT and OFFSET only with ShowEmptyRows):
+				// the rest of a SELECT is the enhanced SQL layer's, which SupportEnhancedSQL=false leaves out.
+				SqlQueryStatement select = query.GetSelect();
+				if (select != null && !connection.xx("SupportEnhancedSQL", true) && (select.GetCriteria() != null || (select.GetOrderBy() != null && select.GetOrderBy().Size() > 0)
+					|| !select.IsAsteriskQuery() || ((select.GetLimit() >= 0 || select.GetOffset() > 0) && !connection.xx("ShowEmptyRows", false))))
+					throw new ApiException("", "A SELECT on a sheet with a WHERE, ORDER BY, LIMIT, OFFSET or column list needs SupportEnhancedSQL=true.");
 				input.YT("TableName", table);
 				rows = RunStatement(query, input);
 			}

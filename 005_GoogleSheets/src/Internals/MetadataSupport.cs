@@ -107,10 +107,6 @@ namespace GoogleSheets {
 	internal interface ResultTypeFilter {
 	}
 
-	/// <summary>The layer of a data-access chain that runs the enhanced SQL (the chain holds none yet).</summary>
-	internal interface EnhancedDataAccess {
-	}
-
 	/// <summary>The metadata tables answer a whole query themselves: the evaluation is complete.</summary>
 	internal sealed class MetadataEvaluationResult : QueryEvaluationResult {
 		public MetadataEvaluationResult(SQLQuery query) : base(query) { }

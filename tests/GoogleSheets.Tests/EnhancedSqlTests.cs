@@ -1,0 +1,57 @@
+using System;
+using System.Data;
+using System.Data.CData.GoogleSheets;
+using System.Linq;
+using EvdeFen.Sql;
+using GoogleSheets;
+using Xunit;
+
+namespace GoogleSheets.Tests {
+	/// <summary>
+	/// The rest of a SELECT on a sheet that the values request can't carry (its WHERE on other
+	/// columns, its ORDER BY, its select list) is taken by the enhanced SQL layer of the chain
+	/// (SupportEnhancedSQL, on by default); with the setting off it is refused.
+	/// </summary>
+	public class EnhancedSqlTests {
+		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+		private const string Spreadsheet =
+			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
+			"{\"properties\":{\"sheetId\":0,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
+		private const string Values =
+			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\",\"City\"]," +
+			"[\"Bob\",\"31\",\"Oslo\"],[\"Ann\",\"27\",\"Rome\"],[\"Cid\",\"100\",\"Oslo\"],[\"Dee\",\"9\",\"Oslo\"]]}";
+
+		private static DataTable Select(string sql, string supportEnhancedSql) {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? Values :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				DataConnectionCore connection = new DataConnectionCore("net48");
+				System.Collections.Hashtable settings = new System.Collections.Hashtable();
+				settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+				settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = Id;
+				settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+				settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+				settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+				if (supportEnhancedSql != null) settings[ErrorContext.SpacelessNormalize("SupportEnhancedSQL")] = supportEnhancedSql;
+				connection.SetConnectionPropertyProvider(settings);
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(statement.ExecuteResultSet(new QueryParameterCollection()), "Budget_Sheet1", 0));
+				return table;
+			}
+		}
+
+		[Fact]
+		public void WhereOnAnotherColumnOrderByAndTheSelectListAreAppliedOrRefusedWithoutEnhancedSql() {
+			const string sql = "SELECT Age, Name FROM [Budget_Sheet1] WHERE City = 'Oslo' AND Age > 20 ORDER BY Age DESC";
+			DataTable table = Select(sql, null);
+
+			Assert.Equal(new[] { "Age", "Name" }, table.Columns.Cast<DataColumn>().Select(c => c.ColumnName).ToArray(), StringComparer.OrdinalIgnoreCase);
+			Assert.Equal(new[] { "Cid", "Bob" }, table.Rows.Cast<DataRow>().Select(r => Convert.ToString(r["Name"])).ToArray());
+			Assert.Equal(new[] { "100", "31" }, table.Rows.Cast<DataRow>().Select(r => Convert.ToString(r["Age"])).ToArray());
+			Exception refused = Assert.ThrowsAny<Exception>(() => Select(sql, "false"));
+			Assert.Contains("SupportEnhancedSQL", refused.Message);
+		}
+	}
+}
