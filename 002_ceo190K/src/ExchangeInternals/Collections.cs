@@ -12,6 +12,14 @@ namespace ceo190K {
 		public INb(IEnumerable<T> items) : base(items) { }
 		public T FP(int index) { return this[index]; }
 		public int f() { return Count; }
+		/// <summary>The entries as an array.</summary>
+		public T[] Q() { return ToArray(); }
+		/// <summary>Adds the entries of another list.</summary>
+		public void N(IEnumerable<T> items) { AddRange(items); }
+		/// <summary>The engine's list (as the data connection lists its property names) as the part's.</summary>
+		public static implicit operator INb<T>(ODataProvider.ValueList<T> items) {
+			return items == null ? null : new INb<T>(items);
+		}
 		/// <summary>The entries as an array of the given element type.</summary>
 		public T[] m(Type elementType) { return ToArray(); }
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
@@ -34,6 +42,7 @@ namespace ceo190K {
 	internal class IOH : ArrayList {
 		public IOH() { }
 		public IOH(ICollection items) : base(items) { }
+		public IOH(int capacity) : base(capacity) { }
 		public int u() { return Count; }
 		public object m(int index) { return this[index]; }
 		public object B(int index) { return this[index]; }
@@ -81,6 +90,10 @@ namespace ceo190K {
 		}
 		public int Count {
 			get { return entries.Count; }
+		}
+		/// <summary>The count of entries.</summary>
+		public int o() {
+			return entries.Count;
 		}
 		public string[] Keys() {
 			string[] keys = new string[entries.Count];

@@ -7,8 +7,7 @@ namespace ceo190K {
 		/// (gVj.m), with the enhanced-SQL layers when SupportEnhancedSQL is on.
 		/// </summary>
 		internal override IDataAccess GetDataAccess() {
-			DataAccessOptions options = AL.tH(DataConnection.GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
-			return gVj.m(DataConnection, options);
+			return DataConnection.iO();
 		}
 	}
 }

@@ -33,6 +33,22 @@ namespace ceo190K {
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
+			OI stats = OE.Y(Data.yZ(), parser.GetOriginal());
+			try {
+				IResultSet result = Run(query, parser, parameters, behavior);
+				stats.bgj = Math.Max(0, result.GetRowsAffected());
+				return result;
+			} finally {
+				stats.F = false;
+			}
+		}
+
+		private IResultSet Run(SQLQuery query, SqlParser parser, QueryParameterCollection parameters, int behavior) {
+			// The metadata tables (sys_...) are answered by the metadata access.
+			string target = parser.GetStatement() == null ? null : parser.GetStatement().GetTableName();
+			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
+				return new KN(connection).ExecuteQuery(query, parameters, behavior);
+			}
 			IrX values = new IrX();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
@@ -110,7 +126,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The columns of the select list (all for *), in its order.</summary>
-		private static ColumnInfo[] Selected(SqlQueryStatement select, ColumnInfo[] columns) {
+		internal static ColumnInfo[] Selected(SqlQueryStatement select, ColumnInfo[] columns) {
 			List<ColumnInfo> chosen = new List<ColumnInfo>();
 			SqlCollection<SqlColumn> list = select.GetColumns();
 			bool all = list == null || list.Size() == 0;

@@ -98,6 +98,10 @@ namespace ceo190K {
 			context.Put("query", query);
 			procedure.R(context);
 			IrX[] rows = context.Published();
+			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
+				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {
+				lastWrite = new Lq(query.GetStatement().GetTable(), new INb<IrX>(rows), null, query);
+			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
 				LastResult["@affectedrows"] = rows[rows.Length - 1].nX("@affectedrows");
@@ -110,6 +114,147 @@ namespace ceo190K {
 			foreach (string key in values.Keys()) {
 				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
 			}
+		}
+
+		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (sys_identity), or null.</summary>
+		private Lq lastWrite;
+		private readonly string id = Guid.NewGuid().ToString("N");
+
+		internal Lq ii() {
+			return lastWrite;
+		}
+
+		/// <summary>The id of this connection (sys_querystats, sys_syncstatus).</summary>
+		internal string yZ() {
+			return id;
+		}
+
+		/// <summary>The connection's cache database (none is kept).</summary>
+		internal mH L() {
+			return new mH();
+		}
+
+		/// <summary>Writes a message to the connection's log.</summary>
+		internal void ek(string message, int level) {
+			Log(message);
+		}
+
+		/// <summary>The data access chain the connection's statements run through (gVj.m).</summary>
+		internal IDataAccess iO() {
+			DataAccessOptions options = AL.tH(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
+			return gVj.m(this, options);
+		}
+
+		/// <summary>The extension that names the data types (none: the type names are the engine's).</summary>
+		internal IDataTypeExtension bf() {
+			return null;
+		}
+
+		internal DbOption bZ() {
+			return gVj.G.Build();
+		}
+
+		internal bool ev(DbOptions option, bool defaultValue) {
+			return gVj.G.GetConfigAsBoolean(option, defaultValue);
+		}
+
+		internal string eR(DbOptions option, string defaultValue) {
+			return gVj.G.GetConfigAsString(option, defaultValue);
+		}
+
+		/// <summary>An option as a list text (a list option joined by commas).</summary>
+		internal string r(DbOptions option) {
+			object value = gVj.G.GetConfigAsObject(option, null);
+			string[] list = value as string[];
+			return list != null ? string.Join(",", list) : (string)value;
+		}
+
+		internal object II(DbOptions option) {
+			return gVj.G.GetConfigAsObject(option, null);
+		}
+
+		/// <summary>Whether the provider's capability list (bEd.I) names the capability.</summary>
+		internal bool IV(string capability) {
+			return Array.Exists(bEd.I().Split(','), c => ItW.I(c.Trim(), capability));
+		}
+
+		internal CatalogInfo[] Q() {
+			return new CatalogInfo[] { new CatalogInfo(GetCatalogName(), null) };
+		}
+
+		internal SchemaInfo[] E(string catalog) {
+			return new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) };
+		}
+
+		/// <summary>The tables of the given types (all when none are given), sorted when the options ask.</summary>
+		internal tV l(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+			List<TableInfo> found = new List<TableInfo>();
+			foreach (TableInfo info in GetTables(catalog, schema, table)) {
+				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => ItW.I(t, info.GetTableType()))) {
+					found.Add(info);
+				}
+			}
+			tV tables = new tV(found);
+			if (options != null && options.k) {
+				tables.G();
+			}
+			return tables;
+		}
+
+		/// <summary>The tables when the table types are customized (the provider keeps one kind).</summary>
+		internal tV w(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+			return l(catalog, schema, table, tableTypes, options);
+		}
+
+		internal tV r(string catalog, string schema, string view) {
+			return new tV(GetViews(catalog, schema, view));
+		}
+
+		/// <summary>Tables and views together.</summary>
+		internal tV g(string catalog, string schema, string table, bool includeHidden) {
+			List<TableInfo> found = new List<TableInfo>(GetTables(catalog, schema, table));
+			found.AddRange(GetViews(catalog, schema, table));
+			return new tV(found);
+		}
+
+		/// <summary>The columns of a table, or of every table when none is named.</summary>
+		internal CP mv(string catalog, string schema, string table) {
+			return new CP(J(catalog, schema, table, null));
+		}
+
+		internal ColumnInfo[] J(string catalog, string schema, string table, Pq options) {
+			if (!AL.fM(table)) {
+				return GetColumns(catalog, schema, table);
+			}
+			List<ColumnInfo> all = new List<ColumnInfo>();
+			foreach (TableInfo info in GetTables(catalog, schema, null)) {
+				all.AddRange(GetColumns(catalog, schema, info.GetTableName()));
+			}
+			return all.ToArray();
+		}
+
+		/// <summary>The foreign keys of a table (imported 1, exported 2): the Exchange tables declare none.</summary>
+		internal ForeignKeyInfo[] P(string catalog, string schema, string table, int kind) {
+			return new ForeignKeyInfo[0];
+		}
+
+		internal Or a(string catalog, string schema, string procedure, bool includeHidden) {
+			return new Or(GetProcedures(catalog, schema, procedure));
+		}
+
+		internal Oq ml(string catalog, string schema, string procedure) {
+			return new Oq(GetProcedureParameters(catalog, schema, procedure));
+		}
+
+		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>
+		internal YF mg(string catalog, string schema, string table) {
+			List<IndexInfo> found = new List<IndexInfo>();
+			foreach (ColumnInfo column in J(catalog, schema, table, null)) {
+				if (column.GetIsKey()) {
+					found.Add(new IndexInfo(GetCatalogName(), GetSchemaName(), column.GetTableName(), "PrimaryKey", column.GetColumnName(), true, true, 0, "A", 1, null));
+				}
+			}
+			return new YF(found);
 		}
 
 		public string GetConnectionProperty(string name) {
@@ -159,6 +304,10 @@ namespace ceo190K {
 
 		/// <summary>The columns of a table; an unknown table is an error.</summary>
 		public ColumnInfo[] GetColumns(string catalog, string schema, string table) {
+			// The metadata tables (sys_...) are the metadata access's.
+			if (table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
+				return new KN(this).GetColumns(catalog, schema, table);
+			}
 			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
 				if (ItW.I(entry.Key, table)) {
 					return entry.Value;

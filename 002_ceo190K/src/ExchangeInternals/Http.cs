@@ -252,6 +252,9 @@ namespace ceo190K {
 		public bA(string code, string message) : base(message) {
 			Code = code;
 		}
+		public bA(string code, string message, Exception inner) : base(message, inner) {
+			Code = code;
+		}
 		/// <summary>The message.</summary>
 		public string r() { return Message; }
 	}

@@ -181,6 +181,15 @@ namespace ceo190K {
 
 	/// <summary>A published item; D gives its response view.</summary>
 	internal class IrH : IrX {
+		public IrH() { }
+
+		/// <summary>An item holding the values a view shows (readOnly is kept by the caller's contract).</summary>
+		public IrH(IKq view, bool readOnly) {
+			foreach (string name in view.Item.nO()) {
+				yc(name, view.Item.nX(name));
+			}
+		}
+
 		public IKq D() {
 			return new IKq(this);
 		}
@@ -195,6 +204,18 @@ namespace ceo190K {
 
 		public IKq(IrX item) {
 			this.item = item;
+		}
+		/// <summary>A view of a positional row: each column of its index, under the prefix, with the value at its place.</summary>
+		public IKq(string prefix, IrP row) {
+			item = new IrX();
+			foreach (string name in row.Index.Keys()) {
+				int place = Convert.ToInt32(row.Index.p(name));
+				object value = place < row.Values.Count ? row.Values[place] : null;
+				item.yc(prefix + name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			}
+		}
+		internal IrX Item {
+			get { return item; }
 		}
 		public string Q(string name) {
 			return item.nX(name);

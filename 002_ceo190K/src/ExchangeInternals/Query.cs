@@ -34,26 +34,44 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class CP {
-		private readonly ColumnInfo[] columns;
+	internal class CP : KListing<ColumnInfo> {
+		public CP() : base(null) { }
 
-		public CP() : this(new ColumnInfo[0]) { }
-
-		public CP(ColumnInfo[] columns) {
-			this.columns = columns ?? new ColumnInfo[0];
-		}
+		public CP(ColumnInfo[] columns) : base(columns) { }
 
 		public ColumnInfo[] A() {
-			return columns;
+			return items.ToArray();
 		}
 
 		public ColumnInfo r(string name) {
-			foreach (ColumnInfo column in columns) {
+			foreach (ColumnInfo column in items) {
 				if (VVr.VH(column.GetColumnName(), name)) {
 					return column;
 				}
 			}
 			return null;
+		}
+
+		/// <summary>The place of a column by name, or -1 (the table is not checked).</summary>
+		public int u(string name, string table) {
+			return items.FindIndex(c => VVr.VH(c.GetColumnName(), name));
+		}
+
+		public ColumnInfo N(int i) { return items[i]; }
+
+		/// <summary>Whether the column at a place is a key column.</summary>
+		public bool Jm(int i) { return items[i].GetIsKey(); }
+
+		public string f(int i) { return items[i].GetColumnName(); }
+
+		public void E(ColumnInfo column) { items.Add(column); }
+
+		protected override string Field(ColumnInfo c, string field) {
+			switch (field) {
+				case "SchemaName": return c.GetSchemaName();
+				case "TableName": return c.GetTableName();
+				default: return c.GetColumnName();
+			}
 		}
 	}
 
@@ -121,6 +139,65 @@ namespace ceo190K {
 					return;
 				}
 				values.Add(Text(item.Evaluate(), ""));
+			}
+		}
+
+		/// <summary>
+		/// The value side of the first comparison of the column in the criteria (joined by AND or
+		/// OR); with likeOnly only a LIKE comparison counts.
+		/// </summary>
+		public static SqlExpression m(SqlConditionNode criteria, string name, bool likeOnly) {
+			foreach (SqlCriteria c in Comparisons(criteria)) {
+				if (IsColumn(c.GetLeft(), name) && (!likeOnly || c.GetOperator() == ComparisonType.LIKE)) {
+					return c.GetRight();
+				}
+			}
+			return null;
+		}
+
+		/// <summary>The values an = or IN on the column in the criteria gives.</summary>
+		public static SqlExpression[] u(SqlConditionNode criteria, string name) {
+			List<SqlExpression> values = new List<SqlExpression>();
+			foreach (SqlCriteria c in Comparisons(criteria)) {
+				if (!IsColumn(c.GetLeft(), name)) {
+					continue;
+				}
+				if (c.GetOperator() == ComparisonType.EQUAL) {
+					values.Add(c.GetRight());
+				} else if (c.GetOperator() == ComparisonType.IN && c.GetRight() is SqlExpressionList) {
+					values.AddRange(((SqlExpressionList)c.GetRight()).GetExprList());
+				}
+			}
+			return values.ToArray();
+		}
+
+		/// <summary>The parameter of a name (with or without its @), or null.</summary>
+		public static QueryParameter G(QueryParameterCollection parameters, string name) {
+			if (parameters == null || name == null) {
+				return null;
+			}
+			foreach (QueryParameter p in parameters) {
+				if (ItW.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
+					return p;
+				}
+			}
+			return null;
+		}
+
+		private static bool IsColumn(SqlExpression e, string name) {
+			return e is SqlGeneralColumn && VVr.VH(((SqlColumn)e).GetColumnName(), name);
+		}
+
+		private static IEnumerable<SqlCriteria> Comparisons(SqlExpression e) {
+			if (e is SqlCriteria) {
+				yield return (SqlCriteria)e;
+			} else if (e is SqlCondition) {
+				foreach (SqlCriteria c in Comparisons(((SqlCondition)e).GetLeft())) {
+					yield return c;
+				}
+				foreach (SqlCriteria c in Comparisons(((SqlCondition)e).GetRight())) {
+					yield return c;
+				}
 			}
 		}
 

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Text;
+using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
@@ -13,6 +14,8 @@ namespace ceo190K {
 		public ItP() { }
 		public ItP(string value) { text.Append(value); }
 		public ItP lq(object value) { text.Append(value); return this; }
+		/// <summary>Replaces the text.</summary>
+		internal void Set(string value) { text.Clear().Append(value); }
 		public int T() { return text.Length; }
 		public char f(int index) { return text[index]; }
 		public override string ToString() { return text.ToString(); }
@@ -109,6 +112,59 @@ namespace ceo190K {
 		}
 		public static string mb(string format, params object[] args) {
 			return string.Format(CultureInfo.InvariantCulture, format, args);
+		}
+		/// <summary>The message of an error.</summary>
+		public static string QK(Exception error) {
+			return error == null ? "" : error.Message;
+		}
+		/// <summary>Splits on one char, each part trimmed (empty parts kept).</summary>
+		public static string[] mt(string value, char separator) {
+			string[] parts = (value ?? "").Split(separator);
+			for (int i = 0; i < parts.Length; i++) {
+				parts[i] = parts[i].Trim();
+			}
+			return parts;
+		}
+		/// <summary>
+		/// Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); when it holds
+		/// none, builder (when given) is set to the plain name the pattern stands for.
+		/// </summary>
+		public static bool WW(string pattern, ItP builder) {
+			StringBuilder plain = new StringBuilder();
+			bool wildcard = false;
+			string text = pattern ?? "";
+			for (int i = 0; i < text.Length; i++) {
+				char c = text[i];
+				if (c == '\\' && i + 1 < text.Length) {
+					plain.Append(text[++i]);
+				} else if (c == '%' || c == '_') {
+					wildcard = true;
+				} else {
+					plain.Append(c);
+				}
+			}
+			if (builder != null) {
+				builder.Set(wildcard ? "" : plain.ToString());
+			}
+			return wildcard;
+		}
+		/// <summary>The regular expression of a LIKE pattern: '%' any text, '_' one char, '\' escapes.</summary>
+		public static string MJ(string pattern) {
+			StringBuilder regex = new StringBuilder("^");
+			string text = pattern ?? "";
+			for (int i = 0; i < text.Length; i++) {
+				char c = text[i];
+				if (c == '\\' && i + 1 < text.Length) {
+					regex.Append(Regex.Escape(text[++i].ToString()));
+				} else if (c == '%') {
+					regex.Append(".*");
+				} else if (c == '_') {
+					regex.Append('.');
+				} else {
+					regex.Append(Regex.Escape(c.ToString()));
+				}
+			}
+			return regex.Append('$').ToString();
 		}
 		/// <summary>Text escaped for a JSON string: quote, backslash and control characters.</summary>
 		public static string fv(string value) {

@@ -537,7 +537,7 @@ namespace ceo190K {
 																	for (int index = 0; index < properties.B(); index++)
 																	{
 																		IrX property = properties.Y(index);
-																		string name = AL.MP(property.nX("PropertyName"));
+																		string name = AL.Md(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
 																		condition = ItW.I(name, "RTK") || ItW.I(name, "OAuthClientId") || ItW.I(name, "OAuthClientSecret");
