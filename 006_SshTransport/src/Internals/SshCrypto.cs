@@ -1,5 +1,11 @@
 using System;
 using System.Security.Cryptography;
+using Org.BouncyCastle.Crypto.Engines;
+using Org.BouncyCastle.Crypto.Modes;
+using Org.BouncyCastle.Crypto.Parameters;
+using Org.BouncyCastle.Math.EC.Rfc8032;
+using Org.BouncyCastle.Utilities;
+using Org.BouncyCastle.Utilities.Zlib;
 
 namespace SshTransport
 {
@@ -96,7 +102,8 @@ namespace SshTransport
 			}
 			if (keyParameters is EcdsaKey)
 			{
-				if (hashName == null) return Ed25519.Verify(((EcdsaKey)keyParameters).B, signature, data);
+				byte[] publicKey = ((EcdsaKey)keyParameters).B;
+				if (hashName == null) return publicKey != null && publicKey.Length == 32 && signature != null && signature.Length == 64 && Ed25519.Verify(signature, 0, publicKey, 0, data, 0, data.Length);
 				return CurveHelper.Verify((EcdsaKey)keyParameters, signature, data);
 			}
 			throw new SshException(1031, "Unknown key type.");
@@ -190,94 +197,34 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// One AES-GCM operation (NIST SP 800-38D, 96-bit nonce): TransformFinalBlock encrypts or
-	/// decrypts the body (a decryption checks the tag first); MB gives the tag of an encryption.
+	/// One AES-GCM operation (the package's GCM mode): TransformFinalBlock encrypts or decrypts the
+	/// body (a decryption checks the tag); MB gives the tag of an encryption.
 	/// </summary>
 	internal class CipherTransform
 	{
 		private readonly SymmetricCipher cipher;
 		private readonly bool encrypt;
-		private readonly ICryptoTransform aes;
 		private byte[] tag;
 
 		public CipherTransform(SymmetricCipher cipher, bool encrypt)
 		{
 			this.cipher = cipher;
 			this.encrypt = encrypt;
-			AesManaged algorithm = new AesManaged();
-			algorithm.Mode = CipherMode.ECB;
-			algorithm.Padding = PaddingMode.None;
-			aes = algorithm.CreateEncryptor(cipher.Key, null);
-		}
-
-		private byte[] Block(byte[] input)
-		{
-			byte[] output = new byte[16];
-			aes.TransformBlock(input, 0, 16, output, 0);
-			return output;
 		}
 
 		public byte[] TransformFinalBlock(byte[] input, int offset, int count)
 		{
-			byte[] h = Block(new byte[16]);
-			byte[] counter = new byte[16];
-			Array.Copy(cipher.Nonce, 0, counter, 0, 12);
-			counter[15] = 1;
-			byte[] j0 = (byte[])counter.Clone();
-			byte[] output = new byte[count];
-			for (int position = 0; position < count; position += 16)
-			{
-				for (int index = 15; index >= 12; index--) if (++counter[index] != 0) break;
-				byte[] stream = Block(counter);
-				for (int index = 0; index < 16 && position + index < count; index++) output[position + index] = (byte)(input[offset + position + index] ^ stream[index]);
-			}
-			byte[] cipherText = encrypt ? output : ByteUtil.K(input, offset, count);
-			byte[] computed = GHash(h, cipher.Aad, cipherText);
-			byte[] mask = Block(j0);
-			for (int index = 0; index < 16; index++) computed[index] ^= mask[index];
-			tag = ByteUtil.K(computed, 0, cipher.TagBits / 8);
-			if (!encrypt && !ByteUtil.q(tag, cipher.ExpectedTag)) throw new CryptographicException("The authentication tag does not match.");
-			return output;
+			GcmBlockCipher gcm = new GcmBlockCipher(new AesEngine());
+			gcm.Init(encrypt, new AeadParameters(new KeyParameter(cipher.Key), cipher.TagBits, cipher.Nonce, cipher.Aad));
+			byte[] data = encrypt ? ByteUtil.K(input, offset, count) : Arrays.Concatenate(ByteUtil.K(input, offset, count), cipher.ExpectedTag);
+			byte[] output = new byte[gcm.GetOutputSize(data.Length)];
+			int length = gcm.ProcessBytes(data, 0, data.Length, output, 0);
+			gcm.DoFinal(output, length);
+			tag = gcm.GetMac();
+			return ByteUtil.K(output, 0, count);
 		}
 
 		public byte[] MB() { return tag; }
-
-		private static byte[] GHash(byte[] h, byte[] aad, byte[] text)
-		{
-			byte[] y = new byte[16];
-			Absorb(y, h, aad);
-			Absorb(y, h, text);
-			byte[] lengths = new byte[16];
-			ByteUtil.w((long)aad.Length * 8, lengths, 0, 8);
-			ByteUtil.w((long)text.Length * 8, lengths, 8, 8);
-			for (int index = 0; index < 16; index++) y[index] ^= lengths[index];
-			return Multiply(y, h);
-		}
-
-		private static void Absorb(byte[] y, byte[] h, byte[] data)
-		{
-			for (int position = 0; position < data.Length; position += 16)
-			{
-				for (int index = 0; index < 16 && position + index < data.Length; index++) y[index] ^= data[position + index];
-				byte[] product = Multiply(y, h);
-				Array.Copy(product, y, 16);
-			}
-		}
-
-		private static byte[] Multiply(byte[] x, byte[] y)
-		{
-			byte[] z = new byte[16];
-			byte[] v = (byte[])y.Clone();
-			for (int bit = 0; bit < 128; bit++)
-			{
-				if (((x[bit >> 3] >> (7 - (bit & 7))) & 1) != 0) for (int index = 0; index < 16; index++) z[index] ^= v[index];
-				bool low = (v[15] & 1) != 0;
-				for (int index = 15; index > 0; index--) v[index] = (byte)((v[index] >> 1) | (v[index - 1] << 7));
-				v[0] >>= 1;
-				if (low) v[0] ^= 0xE1;
-			}
-			return z;
-		}
 	}
 
 	/// <summary>
@@ -292,77 +239,67 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The zlib compressor of SSH packets: each Process writes the input as one block of
-	/// fixed-Huffman literals (RFC 1951) into the bit buffer and gives the bytes; WriteSyncFlush
-	/// (the base) ends the packet on a byte boundary.
+	/// The zlib compressor of SSH packets (the package's deflate, raw: the SSH layer writes the
+	/// zlib header): each Process compresses the input and ends it with a sync flush, so a packet
+	/// ends on a byte boundary; the window is kept across packets.
 	/// </summary>
 	internal sealed class DeflateCompressor : CompressionStream
 	{
+		private readonly ZStream deflater = new ZStream();
+
 		public DeflateCompressor()
 		{
 			Bits = new CompressionBuffer();
 			Reset();
-		}
-
-		private void Code(int code, int length)
-		{
-			int reversed = 0;
-			for (int index = 0; index < length; index++) reversed |= ((code >> index) & 1) << (length - 1 - index);
-			Bits.WriteBits(reversed, length);
+			deflater.deflateInit(DefaultLevel, true);
 		}
 
 		public override int Process(byte[] buffer, int offset, int count)
 		{
-			if (State == 3)
-			{
-				Bits.WriteBits(0, 1);
-				Bits.WriteBits(1, 2);
-				for (int index = InputOffset; index < InputEnd; index++)
-				{
-					int value = InputBuffer[index];
-					if (value < 144) Code(0x30 + value, 8);
-					else Code(0x190 + value - 144, 9);
-				}
-				Code(0, 7);
-				InputOffset = InputEnd;
-				State = 0;
-			}
-			return ReadOutput(buffer, offset, count);
+			if (State != 3) return 0;
+			deflater.next_in = InputBuffer;
+			deflater.next_in_index = InputOffset;
+			deflater.avail_in = InputEnd - InputOffset;
+			deflater.next_out = buffer;
+			deflater.next_out_index = offset;
+			deflater.avail_out = count;
+			deflater.deflate(JZlib.Z_SYNC_FLUSH);
+			InputOffset = deflater.next_in_index;
+			State = deflater.avail_out == 0 ? 3 : 0;
+			return count - deflater.avail_out;
 		}
 	}
 
 	/// <summary>
-	/// The zlib decompressor of SSH packets (RFC 1951 stored, fixed and dynamic blocks): ReadOutput
-	/// takes a packet's compressed bytes, c gives the decompressed ones, w the bytes still to give.
-	/// The 32 KB window is kept across packets.
+	/// The zlib decompressor of SSH packets (the package's inflate, raw: the SSH layer reads the
+	/// zlib header): ReadOutput takes a packet's compressed bytes, c gives the decompressed ones, w
+	/// the bytes still to give. The window is kept across packets.
 	/// </summary>
 	internal sealed class InflateDecompressor
 	{
-		private static readonly int[] LengthBase = { 3, 4, 5, 6, 7, 8, 9, 10, 11, 13, 15, 17, 19, 23, 27, 31, 35, 43, 51, 59, 67, 83, 99, 115, 131, 163, 195, 227, 258 };
-		private static readonly int[] LengthExtra = { 0, 0, 0, 0, 0, 0, 0, 0, 1, 1, 1, 1, 2, 2, 2, 2, 3, 3, 3, 3, 4, 4, 4, 4, 5, 5, 5, 5, 0 };
-		private static readonly int[] DistanceBase = { 1, 2, 3, 4, 5, 7, 9, 13, 17, 25, 33, 49, 65, 97, 129, 193, 257, 385, 513, 769, 1025, 1537, 2049, 3073, 4097, 6145, 8193, 12289, 16385, 24577 };
-		private static readonly int[] DistanceExtra = { 0, 0, 0, 0, 1, 1, 2, 2, 3, 3, 4, 4, 5, 5, 6, 6, 7, 7, 8, 8, 9, 9, 10, 10, 11, 11, 12, 12, 13, 13 };
-		private static readonly int[] CodeOrder = { 16, 17, 18, 0, 8, 7, 9, 6, 10, 5, 11, 4, 12, 3, 13, 2, 14, 1, 15 };
-
-		private readonly System.Collections.Generic.List<byte> history = new System.Collections.Generic.List<byte>();
+		private readonly ZStream inflater = new ZStream();
 		private readonly System.IO.MemoryStream pending = new System.IO.MemoryStream();
 		private int pendingRead;
-		private byte[] input;
-		private int position, end, bitBuffer, bitCount;
+
+		public InflateDecompressor() { inflater.inflateInit(true); }
 
 		public void ReadOutput(byte[] data, int offset, int count)
 		{
-			input = data; position = offset; end = offset + count; bitBuffer = 0; bitCount = 0;
-			while (position < end)
+			byte[] chunk = new byte[16384];
+			inflater.next_in = data;
+			inflater.next_in_index = offset;
+			inflater.avail_in = count;
+			int status;
+			do
 			{
-				bool last = Bits(1) == 1;
-				int type = Bits(2);
-				if (type == 0) Stored();
-				else if (type == 1) Block(Fixed(true), Fixed(false));
-				else if (type == 2) Dynamic();
-				else throw new SshException(1016, "Invalid compressed block.");
-				if (last) break;
+				inflater.next_out = chunk;
+				inflater.next_out_index = 0;
+				inflater.avail_out = chunk.Length;
+				status = inflater.inflate(JZlib.Z_SYNC_FLUSH);
+				if (status != JZlib.Z_OK && status != JZlib.Z_BUF_ERROR && status != JZlib.Z_STREAM_END) throw new SshException(1016, "Invalid compressed data: " + inflater.msg);
+				pending.Write(chunk, 0, chunk.Length - inflater.avail_out);
 			}
+			while (status == JZlib.Z_OK && (inflater.avail_in > 0 || inflater.avail_out == 0));
 		}
 
 		public int c(byte[] buffer, int offset, int count)
@@ -377,110 +314,5 @@ namespace SshTransport
 		}
 
 		public int w() { return (int)pending.Length - pendingRead; }
-
-		private int Bits(int count)
-		{
-			while (bitCount < count)
-			{
-				if (position >= end) throw new SshException(1016, "Compressed data ended early.");
-				bitBuffer |= input[position++] << bitCount;
-				bitCount += 8;
-			}
-			int value = bitBuffer & ((1 << count) - 1);
-			bitBuffer >>= count;
-			bitCount -= count;
-			return value;
-		}
-
-		private void Emit(byte value)
-		{
-			pending.WriteByte(value);
-			history.Add(value);
-			if (history.Count > 65536) history.RemoveRange(0, history.Count - 32768);
-		}
-
-		private void Stored()
-		{
-			bitBuffer = 0; bitCount = 0;
-			int length = input[position] | (input[position + 1] << 8);
-			position += 4;
-			for (int index = 0; index < length; index++) Emit(input[position++]);
-		}
-
-		// a Huffman table: counts per length and symbols in code order
-		private sealed class Table { public int[] Counts = new int[16]; public int[] Symbols; }
-
-		private static Table Build(int[] lengths, int count)
-		{
-			Table table = new Table();
-			table.Symbols = new int[count];
-			for (int symbol = 0; symbol < count; symbol++) table.Counts[lengths[symbol]]++;
-			table.Counts[0] = 0;
-			int[] offsets = new int[16];
-			for (int length = 1; length < 16; length++) offsets[length] = offsets[length - 1] + table.Counts[length - 1];
-			for (int symbol = 0; symbol < count; symbol++) if (lengths[symbol] != 0) table.Symbols[offsets[lengths[symbol]]++] = symbol;
-			return table;
-		}
-
-		private int Decode(Table table)
-		{
-			int code = 0, first = 0, index = 0;
-			for (int length = 1; length < 16; length++)
-			{
-				code |= Bits(1);
-				int count = table.Counts[length];
-				if (code - count < first) return table.Symbols[index + (code - first)];
-				index += count; first += count; first <<= 1; code <<= 1;
-			}
-			throw new SshException(1016, "Invalid compressed code.");
-		}
-
-		private static Table Fixed(bool literals)
-		{
-			if (!literals) { int[] distances = new int[30]; for (int i = 0; i < 30; i++) distances[i] = 5; return Build(distances, 30); }
-			int[] lengths = new int[288];
-			for (int i = 0; i < 288; i++) lengths[i] = i < 144 ? 8 : i < 256 ? 9 : i < 280 ? 7 : 8;
-			return Build(lengths, 288);
-		}
-
-		private void Dynamic()
-		{
-			int literalCount = Bits(5) + 257, distanceCount = Bits(5) + 1, codeCount = Bits(4) + 4;
-			int[] codeLengths = new int[19];
-			for (int index = 0; index < codeCount; index++) codeLengths[CodeOrder[index]] = Bits(3);
-			Table codes = Build(codeLengths, 19);
-			int[] lengths = new int[literalCount + distanceCount];
-			for (int index = 0; index < lengths.Length;)
-			{
-				int symbol = Decode(codes);
-				if (symbol < 16) { lengths[index++] = symbol; continue; }
-				int repeat, value = 0;
-				if (symbol == 16) { value = lengths[index - 1]; repeat = 3 + Bits(2); }
-				else if (symbol == 17) repeat = 3 + Bits(3);
-				else repeat = 11 + Bits(7);
-				while (repeat-- > 0) lengths[index++] = value;
-			}
-			int[] literalLengths = new int[literalCount];
-			int[] distanceLengths = new int[distanceCount];
-			Array.Copy(lengths, literalLengths, literalCount);
-			Array.Copy(lengths, literalCount, distanceLengths, 0, distanceCount);
-			Block(Build(literalLengths, literalCount), Build(distanceLengths, distanceCount));
-		}
-
-		private void Block(Table literals, Table distances)
-		{
-			while (true)
-			{
-				int symbol = Decode(literals);
-				if (symbol < 256) { Emit((byte)symbol); continue; }
-				if (symbol == 256) return;
-				symbol -= 257;
-				int length = LengthBase[symbol] + Bits(LengthExtra[symbol]);
-				int code = Decode(distances);
-				int distance = DistanceBase[code] + Bits(DistanceExtra[code]);
-				int start = history.Count - distance;
-				for (int index = 0; index < length; index++) Emit(history[start + index]);
-			}
-		}
 	}
 }

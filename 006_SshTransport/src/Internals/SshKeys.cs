@@ -1,15 +1,22 @@
 using System;
-using System.Globalization;
-using System.Numerics;
 using System.Security.Cryptography;
+using Org.BouncyCastle.Asn1.X9;
+using Org.BouncyCastle.Crypto;
+using Org.BouncyCastle.Crypto.Agreement;
+using Org.BouncyCastle.Crypto.Generators;
+using Org.BouncyCastle.Crypto.Parameters;
+using Org.BouncyCastle.Crypto.Signers;
+using Org.BouncyCastle.Math;
+using Org.BouncyCastle.Security;
+using Org.BouncyCastle.Utilities;
 
 namespace SshTransport
 {
 	/// <summary>
-	/// Arbitrary-size integer of the key exchange, with the byte forms SSH uses: built from a
-	/// magnitude (sign 1, unsigned big-endian bytes), from two's-complement bytes or from text in a
-	/// radix; P gives the two's-complement bytes (the body of an SSH mpint), K the bit length, tI
-	/// the text in a radix, w the power modulo a number.
+	/// Arbitrary-size integer of the key exchange (the package's BigInteger), with the byte forms SSH
+	/// uses: built from a magnitude (sign 1, unsigned big-endian bytes), from two's-complement bytes
+	/// or from text in a radix; P gives the two's-complement bytes (the body of an SSH mpint), K the
+	/// bit length, tI the text in a radix, w the power modulo a number.
 	/// </summary>
 	internal sealed class BigNumber
 	{
@@ -17,77 +24,19 @@ namespace SshTransport
 
 		public BigNumber(BigInteger value) { this.value = value; }
 
-		public BigNumber(int sign, byte[] magnitude)
-		{
-			value = FromUnsigned(magnitude);
-			if (sign < 0) value = -value;
-		}
+		public BigNumber(int sign, byte[] magnitude) { value = new BigInteger(sign, magnitude); }
 
-		public BigNumber(byte[] twosComplement)
-		{
-			byte[] little = (byte[])twosComplement.Clone();
-			Array.Reverse(little);
-			value = new BigInteger(little);
-		}
+		public BigNumber(byte[] twosComplement) { value = twosComplement.Length == 0 ? BigInteger.Zero : new BigInteger(twosComplement); }
 
-		public BigNumber(string text, int radix)
-		{
-			value = radix == 16 ? BigInteger.Parse("0" + text, NumberStyles.HexNumber) : BigInteger.Parse(text, CultureInfo.InvariantCulture);
-		}
+		public BigNumber(string text, int radix) { value = new BigInteger(text, radix); }
 
-		internal BigInteger Value { get { return value; } }
+		public byte[] P() { return value.ToByteArray(); }
 
-		internal static BigInteger FromUnsigned(byte[] magnitude)
-		{
-			byte[] little = new byte[magnitude.Length + 1];
-			for (int index = 0; index < magnitude.Length; index++) little[index] = magnitude[magnitude.Length - 1 - index];
-			return new BigInteger(little);
-		}
+		public int K() { return value.Abs().BitLength; }
 
-		/// <summary>Unsigned big-endian bytes of a non-negative number in exactly size bytes.</summary>
-		internal static byte[] ToUnsigned(BigInteger number, int size)
-		{
-			byte[] little = number.ToByteArray();
-			byte[] result = new byte[size];
-			for (int index = 0; index < size && index < little.Length; index++) result[size - 1 - index] = little[index];
-			return result;
-		}
+		public string tI(int radix) { return value.ToString(radix); }
 
-		public byte[] P()
-		{
-			byte[] bytes = value.ToByteArray();
-			Array.Reverse(bytes);
-			return bytes;
-		}
-
-		public int K()
-		{
-			BigInteger magnitude = BigInteger.Abs(value);
-			int bits = 0;
-			while (magnitude > 0) { magnitude >>= 1; bits++; }
-			return bits;
-		}
-
-		public string tI(int radix)
-		{
-			if (radix != 16) return value.ToString(CultureInfo.InvariantCulture);
-			string text = BigInteger.Abs(value).ToString("x").TrimStart('0');
-			return (value.Sign < 0 ? "-" : "") + (text.Length == 0 ? "0" : text);
-		}
-
-		public BigNumber w(BigNumber exponent, BigNumber modulus)
-		{
-			BigInteger baseValue = value;
-			BigInteger power = exponent.value;
-			if (power.Sign < 0)
-			{
-				baseValue = CurveHelper.Inverse(baseValue, modulus.value);
-				power = -power;
-			}
-			BigInteger result = BigInteger.ModPow(baseValue, power, modulus.value);
-			if (result.Sign < 0) result += modulus.value;
-			return new BigNumber(result);
-		}
+		public BigNumber w(BigNumber exponent, BigNumber modulus) { return new BigNumber(value.ModPow(exponent.value, modulus.value)); }
 	}
 
 	/// <summary>
@@ -212,39 +161,28 @@ namespace SshTransport
 		/// <summary>An mpint body as unsigned bytes of the given size.</summary>
 		public static byte[] K(byte[] mpint, int size)
 		{
-			return BigNumber.ToUnsigned(BigNumber.FromUnsigned(mpint), size);
+			return BigIntegers.AsUnsignedByteArray(size, new BigInteger(1, mpint));
 		}
 	}
 
 	/// <summary>
-	/// The NIST prime curves P-256, P-384 and P-521 (y^2 = x^3 - 3x + b): key pairs for ECDH (H
+	/// The NIST prime curves P-256, P-384 and P-521 (the package's curves): key pairs for ECDH (H
 	/// chooses the curve, xM makes a pair), the shared secret (q), point decoding (O), coordinate
 	/// size (G) and the check of ECDSA signatures over r || s (Verify); aS tells an Edwards-curve key.
 	/// </summary>
 	internal sealed class CurveHelper
 	{
-		private static readonly string[][] Curves = new string[][]
-		{
-			new string[] { "ffffffff00000001000000000000000000000000ffffffffffffffffffffffff", "5ac635d8aa3a93e7b3ebbd55769886bc651d06b0cc53b0f63bce3c3e27d2604b",
-				"6b17d1f2e12c4247f8bce6e563a440f277037d812deb33a0f4a13945d898c296", "4fe342e2fe1a7f9b8ee7eb4a7c0f9e162bce33576b315ececbb6406837bf51f5",
-				"ffffffff00000000ffffffffffffffffbce6faada7179e84f3b9cac2fc632551" },
-			new string[] { "fffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffeffffffff0000000000000000ffffffff",
-				"b3312fa7e23ee7e4988e056be3f82d19181d9c6efe8141120314088f5013875ac656398d8a2ed19d2a85c8edd3ec2aef",
-				"aa87ca22be8b05378eb1c71ef320ad746e1d3b628ba79b9859f741e082542a385502f25dbf55296c3a545e3872760ab7",
-				"3617de4a96262c6f5d9e98bf9292dc29f8f41dbd289a147ce9da3113b5f0b8c00a60b1ce1d7e819d7a431d7c90ea0e5f",
-				"ffffffffffffffffffffffffffffffffffffffffffffffffc7634d81f4372ddf581a0db248b0a77aecec196accc52973" },
-			new string[] { "01ffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffff",
-				"0051953eb9618e1c9a1f929a21a0b68540eea2da725b99b315f3b8b489918ef109e156193951ec7e937b1652c0bd3bb1bf073573df883d2c34f1ef451fd46b503f00",
-				"00c6858e06b70404e9cd9e3ecb662395b4429c648139053fb521f828af606b4d3dbaa14b5e77efe75928fe1dc127a2ffa8de3348b3c1856a429bf97e7e31c2e5bd66",
-				"011839296a789a3bc0045c8a5fb42c7d1bd998f54449579b446817afbd17273e662c97ee72995ef42640c550b9013fad0761353c7086a272c24088be94769fd16650",
-				"01fffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffffa51868783bf2f966b7fcc0148f709a5d03bb5c9b8899c47aebb6fb71e91386409" },
-		};
+		private static readonly string[] Names = { "P-256", "P-384", "P-521" };
 
 		private int curve;
 
-		private static BigInteger Hex(string text) { return BigInteger.Parse("0" + text, NumberStyles.HexNumber); }
-		private static BigInteger Prime(int index) { return Hex(Curves[index][0]); }
-		private static BigInteger Order(int index) { return Hex(Curves[index][4]); }
+		private static ECDomainParameters Domain(int index) { return new ECDomainParameters(ECNamedCurveTable.GetByName(Names[index])); }
+
+		private static ECPublicKeyParameters Point(EcdsaKey key)
+		{
+			ECDomainParameters domain = Domain(key.U);
+			return new ECPublicKeyParameters(domain.Curve.CreatePoint(new BigInteger(1, key.B), new BigInteger(1, key.J)), domain);
+		}
 
 		/// <summary>Chooses the curve (0 P-256, 1 P-384, 2 P-521).</summary>
 		public void H(int index) { curve = index; }
@@ -257,15 +195,15 @@ namespace SshTransport
 		/// <summary>A new key pair on the chosen curve.</summary>
 		public EcdsaKey xM(bool withPrivate)
 		{
-			BigInteger n = Order(curve);
-			BigInteger d;
-			do { d = BigNumber.FromUnsigned(CryptoUtil.ME(G(curve) + 8)) % n; } while (d.IsZero);
-			BigInteger[] point = Multiply(curve, d, new BigInteger[] { Hex(Curves[curve][2]), Hex(Curves[curve][3]) });
+			ECKeyPairGenerator generator = new ECKeyPairGenerator();
+			generator.Init(new ECKeyGenerationParameters(Domain(curve), new SecureRandom()));
+			AsymmetricCipherKeyPair pair = generator.GenerateKeyPair();
+			Org.BouncyCastle.Math.EC.ECPoint point = ((ECPublicKeyParameters)pair.Public).Q;
 			EcdsaKey key = new EcdsaKey();
 			key.U = curve;
-			key.B = BigNumber.ToUnsigned(point[0], G(curve));
-			key.J = BigNumber.ToUnsigned(point[1], G(curve));
-			key.u = withPrivate ? BigNumber.ToUnsigned(d, G(curve)) : null;
+			key.B = point.AffineXCoord.GetEncoded();
+			key.J = point.AffineYCoord.GetEncoded();
+			key.u = withPrivate ? BigIntegers.AsUnsignedByteArray(G(curve), ((ECPrivateKeyParameters)pair.Private).D) : null;
 			return key;
 		}
 
@@ -277,184 +215,23 @@ namespace SshTransport
 			Array.Copy(encoded, offset + x.Length, y, 0, y.Length);
 		}
 
-		/// <summary>The ECDH shared secret: the X coordinate of the private scalar times the peer's point.</summary>
+		/// <summary>The ECDH shared secret: the X coordinate of the private scalar times the peer's point (which must be on the curve).</summary>
 		public static byte[] q(byte[] privateKey, EcdsaKey peer, bool reserved)
 		{
-			BigInteger[] point = new BigInteger[] { BigNumber.FromUnsigned(peer.B), BigNumber.FromUnsigned(peer.J) };
-			if (!OnCurve(peer.U, point)) throw new CryptographicException("The peer's point is not on the curve.");
-			BigInteger[] shared = Multiply(peer.U, BigNumber.FromUnsigned(privateKey), point);
-			return BigNumber.ToUnsigned(shared[0], G(peer.U));
+			ECDHBasicAgreement agreement = new ECDHBasicAgreement();
+			agreement.Init(new ECPrivateKeyParameters(new BigInteger(1, privateKey), Domain(peer.U)));
+			return BigIntegers.AsUnsignedByteArray(agreement.GetFieldSize(), agreement.CalculateAgreement(Point(peer)));
 		}
 
 		/// <summary>Checks an ECDSA signature (r || s, each a coordinate long) over the data.</summary>
 		public static bool Verify(EcdsaKey key, byte[] signature, byte[] data)
 		{
 			int size = G(key.U);
-			BigInteger n = Order(key.U);
-			BigInteger r = BigNumber.FromUnsigned(ByteUtil.K(signature, 0, size));
-			BigInteger s = BigNumber.FromUnsigned(ByteUtil.K(signature, size, size));
-			if (r.Sign <= 0 || r >= n || s.Sign <= 0 || s >= n) return false;
-			BigInteger e = Digest(key.U, data);
-			BigInteger w = Inverse(s, n);
-			BigInteger[] g = new BigInteger[] { Hex(Curves[key.U][2]), Hex(Curves[key.U][3]) };
-			BigInteger[] q = new BigInteger[] { BigNumber.FromUnsigned(key.B), BigNumber.FromUnsigned(key.J) };
-			if (!OnCurve(key.U, q)) return false;
-			BigInteger[] point = Add(key.U, Multiply(key.U, e * w % n, g), Multiply(key.U, r * w % n, q));
-			return point != null && point[0] % n == r;
-		}
-
-		private static BigInteger Digest(int index, byte[] data)
-		{
-			HashAlgorithm hash = index == 0 ? (HashAlgorithm)SHA256.Create() : index == 1 ? (HashAlgorithm)SHA384.Create() : SHA512.Create();
-			byte[] digest = hash.ComputeHash(data);
-			BigInteger e = BigNumber.FromUnsigned(digest);
-			int orderBits = new BigNumber(Order(index)).K();
-			if (digest.Length * 8 > orderBits) e >>= digest.Length * 8 - orderBits;
-			return e;
-		}
-
-		internal static BigInteger Inverse(BigInteger value, BigInteger modulus)
-		{
-			BigInteger a = ((value % modulus) + modulus) % modulus, m = modulus, x0 = 0, x1 = 1;
-			while (a > 1 && m != 0)
-			{
-				BigInteger quotient = a / m, t = m;
-				m = a % m; a = t;
-				t = x0; x0 = x1 - quotient * x0; x1 = t;
-			}
-			return ((x1 % modulus) + modulus) % modulus;
-		}
-
-		private static bool OnCurve(int index, BigInteger[] point)
-		{
-			BigInteger p = Prime(index);
-			BigInteger x = point[0], y = point[1];
-			if (x.Sign < 0 || x >= p || y.Sign < 0 || y >= p) return false;
-			BigInteger right = ((x * x * x - 3 * x + Hex(Curves[index][1])) % p + p) % p;
-			return y * y % p == right;
-		}
-
-		private static BigInteger[] Add(int index, BigInteger[] a, BigInteger[] b)
-		{
-			if (a == null) return b;
-			if (b == null) return a;
-			BigInteger p = Prime(index);
-			BigInteger slope;
-			if (a[0] == b[0])
-			{
-				if ((a[1] + b[1]) % p == 0) return null;
-				slope = (3 * a[0] * a[0] - 3) * Inverse(2 * a[1], p) % p;
-			}
-			else
-			{
-				slope = (b[1] - a[1]) * Inverse(b[0] - a[0], p) % p;
-			}
-			BigInteger x = ((slope * slope - a[0] - b[0]) % p + p) % p;
-			BigInteger y = ((slope * (a[0] - x) - a[1]) % p + p) % p;
-			return new BigInteger[] { x, y };
-		}
-
-		private static BigInteger[] Multiply(int index, BigInteger scalar, BigInteger[] point)
-		{
-			BigInteger[] result = null;
-			BigInteger[] addend = point;
-			while (scalar > 0)
-			{
-				if (!scalar.IsEven) result = Add(index, result, addend);
-				addend = Add(index, addend, addend);
-				scalar >>= 1;
-			}
-			return result;
-		}
-	}
-
-	/// <summary>
-	/// Ed25519 signatures (RFC 8032): Verify checks a 64-byte signature R || S with a 32-byte public
-	/// key over the message.
-	/// </summary>
-	internal static class Ed25519
-	{
-		private static readonly BigInteger P = BigInteger.Pow(2, 255) - 19;
-		private static readonly BigInteger L = BigInteger.Pow(2, 252) + BigInteger.Parse("27742317777372353535851937790883648493");
-		private static readonly BigInteger D = Mod(-121665 * CurveHelper.Inverse(121666, P));
-		private static readonly BigInteger I = BigInteger.ModPow(2, (P - 1) / 4, P);
-		private static readonly BigInteger[] Base = Decode(Little("5866666666666666666666666666666666666666666666666666666666666666"));
-
-		private static BigInteger Mod(BigInteger value) { value %= P; return value.Sign < 0 ? value + P : value; }
-
-		private static byte[] Little(string hex)
-		{
-			byte[] data = new byte[hex.Length / 2];
-			for (int index = 0; index < data.Length; index++) data[index] = Convert.ToByte(hex.Substring(index * 2, 2), 16);
-			return data;
-		}
-
-		private static BigInteger FromLittle(byte[] data)
-		{
-			byte[] unsigned = new byte[data.Length + 1];
-			Array.Copy(data, unsigned, data.Length);
-			return new BigInteger(unsigned);
-		}
-
-		// points in extended coordinates (X, Y, Z, T)
-		private static BigInteger[] Add(BigInteger[] a, BigInteger[] b)
-		{
-			BigInteger A = Mod((a[1] - a[0]) * (b[1] - b[0])), B = Mod((a[1] + a[0]) * (b[1] + b[0]));
-			BigInteger C = Mod(2 * a[3] * b[3] * D), E = Mod(2 * a[2] * b[2]);
-			BigInteger e = B - A, f = E - C, g = E + C, h = B + A;
-			return new BigInteger[] { Mod(e * f), Mod(g * h), Mod(f * g), Mod(e * h) };
-		}
-
-		private static BigInteger[] Multiply(BigInteger scalar, BigInteger[] point)
-		{
-			BigInteger[] result = { 0, 1, 1, 0 };
-			while (scalar > 0)
-			{
-				if (!scalar.IsEven) result = Add(result, point);
-				point = Add(point, point);
-				scalar >>= 1;
-			}
-			return result;
-		}
-
-		private static BigInteger[] Decode(byte[] encoded)
-		{
-			byte[] copy = (byte[])encoded.Clone();
-			int sign = copy[31] >> 7;
-			copy[31] &= 0x7f;
-			BigInteger y = FromLittle(copy);
-			if (y >= P) return null;
-			BigInteger x2 = Mod((y * y - 1) * CurveHelper.Inverse(D * y * y + 1, P));
-			BigInteger x = BigInteger.ModPow(x2, (P + 3) / 8, P);
-			if (Mod(x * x - x2) != 0) x = Mod(x * I);
-			if (Mod(x * x - x2) != 0) return null;
-			if ((int)(x % 2) != sign) x = P - x;
-			return new BigInteger[] { x, y, 1, Mod(x * y) };
-		}
-
-		private static bool Same(BigInteger[] a, BigInteger[] b)
-		{
-			return Mod(a[0] * b[2] - b[0] * a[2]) == 0 && Mod(a[1] * b[2] - b[1] * a[2]) == 0;
-		}
-
-		public static bool Verify(byte[] publicKey, byte[] signature, byte[] message)
-		{
-			if (publicKey == null || publicKey.Length != 32 || signature == null || signature.Length != 64) return false;
-			BigInteger[] a = Decode(publicKey);
-			BigInteger[] r = Decode(ByteUtil.K(signature, 0, 32));
-			BigInteger s = FromLittle(ByteUtil.K(signature, 32, 32));
-			if (a == null || r == null || s >= L) return false;
-			byte[] hashed;
-			using (var sha = SHA512.Create())
-			{
-				byte[] input = new byte[64 + message.Length];
-				Array.Copy(signature, 0, input, 0, 32);
-				Array.Copy(publicKey, 0, input, 32, 32);
-				Array.Copy(message, 0, input, 64, message.Length);
-				hashed = sha.ComputeHash(input);
-			}
-			BigInteger h = FromLittle(hashed) % L;
-			return Same(Multiply(s, Base), Add(r, Multiply(h, a)));
+			ECDsaSigner signer = new ECDsaSigner();
+			try { signer.Init(false, Point(key)); }
+			catch (ArgumentException) { return false; }
+			HashAlgorithm hash = key.U == 0 ? (HashAlgorithm)SHA256.Create() : key.U == 1 ? (HashAlgorithm)SHA384.Create() : SHA512.Create();
+			return signer.VerifySignature(hash.ComputeHash(data), new BigInteger(1, ByteUtil.K(signature, 0, size)), new BigInteger(1, ByteUtil.K(signature, size, size)));
 		}
 	}
 
