@@ -62,5 +62,55 @@ namespace MySQL.Tests
                 channel.SetEnabledFlag(false);
             }
         }
+
+        [Fact]
+        public void WithEcdhAesGcmAndZlibTheChannelCarriesDataBothWays()
+        {
+            // ECDH on P-384, AES-GCM packets and zlib@openssh.com (compressed from sign-in on): a
+            // 100,000-byte handshake answer crosses the tunnel and the server's error packet comes back.
+            SshChannel channel = new SshChannel();
+            channel.SetAuthValue(MariaDbTests.Host);
+            channel.SetIntOption(MariaDbTests.SshPort);
+            channel.SetStringOption(MariaDbTests.SshUser);
+            channel.SetHostNameOption(MariaDbTests.SshPassword);
+            channel.GetStringOption("SSHKeyExchangeAlgorithms=ecdh-sha2-nistp384");
+            channel.GetStringOption("SSHEncryptionAlgorithms=aes256-gcm@openssh.com");
+            channel.GetStringOption("SSHCompressionAlgorithms=zlib@openssh.com");
+            channel.SetTarget(MariaDbTests.Host);
+            channel.SetPort(MariaDbTests.Port);
+            Sink sink = new Sink();
+            channel.SetDataSink(sink);
+            try
+            {
+                channel.SetEnabledFlag(true);
+                ((IConnection)channel).Initialize();
+                int greeting;
+                lock (sink.Received)
+                {
+                    while (sink.Received.Length < 4 && Monitor.Wait(sink.Received, 10000)) { }
+                    byte[] head = sink.Received.ToArray();
+                    greeting = 4 + (head[0] | head[1] << 8 | head[2] << 16);
+                }
+                int length = 100000;
+                byte[] answer = new byte[4 + length];
+                new Random(1).NextBytes(answer);
+                for (int index = 4; index < length / 2; index++) answer[index] = (byte)('a' + index % 7);
+                answer[0] = (byte)length; answer[1] = (byte)(length >> 8); answer[2] = (byte)(length >> 16); answer[3] = 1;
+                channel.Send(answer);
+                lock (sink.Received)
+                {
+                    while (sink.Received.Length < greeting + 5 && Monitor.Wait(sink.Received, 10000)) { }
+                }
+                byte[] received = sink.Received.ToArray();
+                Assert.Equal(10, received[4]);
+                Assert.True(received.Length >= greeting + 5);
+                Assert.Equal(0xFF, received[greeting + 4]);
+            }
+            finally
+            {
+                channel.Flush();
+                channel.SetEnabledFlag(false);
+            }
+        }
     }
 }
