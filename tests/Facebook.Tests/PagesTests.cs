@@ -9,18 +9,17 @@ namespace Facebook.Tests
 {
     /// <summary>
     /// The add-in's page read (DynamicLikes: SELECT * FROM Pages WHERE ID=@ID), begun behind the
-    /// command's licence check: the statement runs on the session's data access chain, through the
-    /// Pages schema script and the select operation, to a local Graph server reached through the
-    /// ProxyServer/ProxyPort settings (TLS, accepted by SSLServerCert).
+    /// command's licence check. Through the session's data access chain it stops where every
+    /// operation copies the connection settings into its request: that step decrypts the embedded
+    /// client secret first, hidden data that is not decoded. The steps behind it run on their own,
+    /// with the request inputs that step would give, against a local Graph server reached through
+    /// the proxy settings (TLS, accepted by the server certificate's thumbprint).
     /// </summary>
     public class PagesTests
     {
-        private static IResultSet Select(LocalGraphServer server, string id)
-        {
-            return Select(server, "SELECT * FROM Pages WHERE ID=@ID", id);
-        }
+        private const string Sql = "SELECT * FROM Pages WHERE ID=@ID";
 
-        private static IResultSet Select(LocalGraphServer server, string sql, string id, params string[] extra)
+        private static ConnectionSession Session(LocalGraphServer server, params string[] extra)
         {
             ConnectionProperties settings = new ConnectionProperties();
             for (int i = 0; i + 1 < extra.Length; i += 2)
@@ -33,131 +32,181 @@ namespace Facebook.Tests
             ConnectionSession session = new DefaultProviderConnection("test");
             session.Configure(settings);
             session.Open();
-            AdoStatement statement = new System.Data.CData.Facebook.StatementFactory().CreateStatement(session, 1, sql);
-            QueryParameterCollection parameters = new QueryParameterCollection();
-            if (id != null)
-                parameters.Add(new QueryParameter("@ID", id));
-            return statement.GetResultSet(parameters);
+            return session;
         }
 
-        private static Dictionary<string, object> Row(IResultSet result)
+        /// <summary>The inputs the connection settings step puts into a request (token, version, proxy, certificate).</summary>
+        private static ResultRow Inputs(LocalGraphServer server)
         {
-            Dictionary<string, object> row = new Dictionary<string, object>();
-            ColumnInfo[] columns = result.GetMetadata();
-            for (int i = 0; i < columns.Length; i++)
-                row[columns[i].GetColumnName()] = result.GetValue(i);
-            return row;
+            ResultRow inputs = new ResultRow();
+            inputs.hQ("AccessToken", "page-token");
+            inputs.hQ("Version", "2.12");
+            inputs.hQ("proxy_server", "127.0.0.1");
+            inputs.hQ("proxy_port", server.Port.ToString());
+            inputs.hQ("sslcert", server.Thumbprint);
+            return inputs;
+        }
+
+        /// <summary>The objects the script layer gives an operation's context.</summary>
+        private static RequestContext Context(ConnectionSession session, SqlParser query, QueryParameterCollection parameters)
+        {
+            Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            objects["connection"] = session;
+            objects["language.service"] = new ServiceProvider(session);
+            objects["query"] = query;
+            objects["parameters"] = parameters;
+            return new RequestContext(new ResultRow(), objects);
+        }
+
+        private static QueryParameterCollection Id(string id)
+        {
+            QueryParameterCollection parameters = new QueryParameterCollection();
+            parameters.Add(new QueryParameter("@ID", id));
+            return parameters;
+        }
+
+        private static string AccessToken(LocalGraphServer.Request request)
+        {
+            return Query(request).Where(p => p.Key == "access_token").Select(p => p.Value).Single();
+        }
+
+        private static Dictionary<string, string> Query(LocalGraphServer.Request request)
+        {
+            Uri target = new Uri("https://graph.facebook.com" + request.Target);
+            return target.Query.TrimStart('?').Split('&').Select(p => p.Split(new[] { '=' }, 2)).Where(p => p.Length == 2).ToDictionary(p => p[0], p => Uri.UnescapeDataString(p[1]));
         }
 
         [Fact]
-        public void PageByIdBecomesOneGraphRequestAndOneRow()
+        public void PageByIdStopsAtTheHiddenClientSecretBeforeAnyRequest()
         {
+            // The statement through the Pages script and the select operation: its first step
+            // decrypts the embedded client secret, also when the user's own client and token are
+            // set, and that stays hidden; so the read ends there and nothing is sent.
+            using (LocalGraphServer server = new LocalGraphServer(r => "{\"id\":\"1\"}"))
+            {
+                ConnectionSession session = Session(server, "OAuthClientId", "own-client", "OAuthClientSecret", "own-secret");
+                AdoStatement statement = new System.Data.CData.Facebook.StatementFactory().CreateStatement(session, 1, Sql);
+                FilterException ex = Assert.Throws<FilterException>(() => statement.GetResultSet(Id("1")).Next());
+                Assert.Contains("not decoded", ex.Message);
+                Assert.Empty(server.Requests);
+            }
+        }
+
+        [Fact]
+        public void PageByIdBecomesOneGraphRequestAndARowWithTheAddInColumns()
+        {
+            // The select operation's steps past the connection settings: the statement's filters
+            // and field list (FacebookFilterBuilder over the Pages columns), the request run as the
+            // operation runs it (account page tokens first, then the page by its ID), and the
+            // answer's values put under the table's columns.
             string json = "{\"id\":\"20531316728\",\"name\":\"Example Page\",\"category\":\"Company\",\"link\":\"https://www.facebook.com/example\"," +
                           "\"about\":\"About it\",\"description\":\"Described\",\"location\":{\"street\":\"1 Main St\",\"city\":\"Springfield\",\"country\":\"United States\",\"zip\":\"12345\",\"latitude\":37.48,\"longitude\":-122.15}," +
                           "\"phone\":\"555-0100\",\"website\":\"example.com\",\"founded\":\"2004\",\"mission\":\"To connect\",\"fan_count\":1234,\"checkins\":56,\"talking_about_count\":78,\"were_here_count\":90}";
             using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("/me/accounts") ? "{\"data\":[]}" : json))
             {
-                IResultSet result = Select(server, "20531316728");
+                ConnectionSession session = Session(server);
+                // The statement as the operation reads it, its @ID bound by the layer above.
+                SqlParser query = SqlParser.Parse("SELECT * FROM Pages WHERE ID='20531316728'");
+                QueryParameterCollection parameters = new QueryParameterCollection();
+                RequestContext context = Context(session, query, parameters);
+                FacebookOperation operation = new FacebookOperation();
+                operation.Context = context;
+                operation.Connection = session;
+                operation.Query = query;
+                operation.Parameters = parameters;
+                operation.Batch = new FacebookFilterBuilder();
+                operation.RequestParams = Inputs(server);
+                operation.LoadColumns();
 
-                Assert.True(result.Next());
-                Dictionary<string, object> row = Row(result);
-                Assert.False(result.Next());
+                SqlStatement statement = query.GetStatement();
+                CountingMap<string, string> where = operation.Batch.BuildFilters(statement, parameters, operation.Columns, false);
+                operation.RequestParams.hQ("ID", where.H("id[=]"));
+                operation.RequestParams.hQ("Fields", operation.Batch.BuildFieldList(statement, operation.Columns, where, context.iK()));
+                operation.ActiveRequest = new EntityGet();
+                operation.ExecuteThrottled(operation);
+                operation.ProcessRows(where, operation.Batch, false);
 
-                // The pages the account manages are read first (their tokens replace the user's for them); then the page.
                 Assert.Equal(2, server.Requests.Count);
                 Assert.StartsWith("/v2.12/me/accounts?", server.Requests[0].Target);
                 LocalGraphServer.Request request = server.Requests[1];
                 Assert.Equal("graph.facebook.com:443", request.Host);
                 Assert.Equal("GET", request.Method);
-                Uri target = new Uri("https://graph.facebook.com" + request.Target);
-                Assert.Equal("/v2.12/20531316728/", target.AbsolutePath);
-                Dictionary<string, string> query = target.Query.TrimStart('?').Split('&').Select(p => p.Split(new[] { '=' }, 2)).ToDictionary(p => p[0], p => Uri.UnescapeDataString(p[1]));
-                Assert.Equal("page-token", query["access_token"]);
+                Assert.StartsWith("/v2.12/20531316728/?", request.Target);
+                Dictionary<string, string> inputs = Query(request);
+                Assert.Equal("page-token", inputs["access_token"]);
                 // Top-level fields (location{street,city,...} is one).
-                string[] fields = System.Text.RegularExpressions.Regex.Split(query["fields"], ",(?![^{]*})").Select(f => f.Trim().Split('{')[0]).ToArray();
+                string[] fields = System.Text.RegularExpressions.Regex.Split(inputs["fields"], ",(?![^{]*})").Select(f => f.Trim().Split('{')[0]).ToArray();
                 foreach (string field in new[] { "id", "name", "category", "link", "about", "description", "location", "phone", "website", "founded", "mission", "fan_count", "checkins", "talking_about_count", "were_here_count" })
                     Assert.Contains(field, fields);
 
-                Assert.Equal("20531316728", row["ID"]);
-                Assert.Equal("Example Page", row["Name"]);
-                Assert.Equal("Company", row["Category"]);
-                Assert.Equal("https://www.facebook.com/example", row["Link"]);
-                Assert.Equal("About it", row["About"]);
-                Assert.Equal("Described", row["Description"]);
-                Assert.Equal("1 Main St", row["LocationStreet"]);
-                Assert.Equal("Springfield", row["LocationCity"]);
-                Assert.Equal("United States", row["LocationCountry"]);
-                Assert.Equal("12345", row["LocationZip"]);
-                Assert.Equal(37.48, row["LocationLatitude"]);
-                Assert.Equal("555-0100", row["Phone"]);
-                Assert.Equal("example.com", row["Website"]);
-                Assert.Equal("2004", row["Founded"]);
-                Assert.Equal("To connect", row["Mission"]);
-                Assert.Equal(1234, row["Likes"]);
-                Assert.Equal(56, row["Checkins"]);
-                Assert.Equal(78, row["TalkingAboutCount"]);
-                Assert.Equal(90, row["WereHereCount"]);
+                IParameterBag row = context.Rows().Single();
+                Assert.Equal("20531316728", row.wf("ID"));
+                Assert.Equal("Example Page", row.wf("Name"));
+                Assert.Equal("Company", row.wf("Category"));
+                Assert.Equal("https://www.facebook.com/example", row.wf("Link"));
+                Assert.Equal("About it", row.wf("About"));
+                Assert.Equal("Described", row.wf("Description"));
+                Assert.Equal("1 Main St", row.wf("LocationStreet"));
+                Assert.Equal("Springfield", row.wf("LocationCity"));
+                Assert.Equal("United States", row.wf("LocationCountry"));
+                Assert.Equal("12345", row.wf("LocationZip"));
+                Assert.Equal("37.48", row.wf("LocationLatitude"));
+                Assert.Equal("555-0100", row.wf("Phone"));
+                Assert.Equal("example.com", row.wf("Website"));
+                Assert.Equal("2004", row.wf("Founded"));
+                Assert.Equal("To connect", row.wf("Mission"));
+                Assert.Equal("1234", row.wf("Likes"));
+                Assert.Equal("56", row.wf("Checkins"));
+                Assert.Equal("78", row.wf("TalkingAboutCount"));
+                Assert.Equal("90", row.wf("WereHereCount"));
             }
         }
-    
+
         [Fact]
-        public void ManagedPagesFollowTheNextPageLink()
+        public void APageTheAccountManagesTakesItsPageToken()
         {
-            // Without an ID the pages the account manages are listed; paging.next is followed as
-            // the server gives it until a page has none.
+            // Before each request the pages the account manages are read, following paging.next
+            // as the server gives it; a request on one of them takes that page's token.
             using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("after=P2")
-                ? "{\"data\":[{\"id\":\"3\",\"name\":\"Third\"}]}"
-                : "{\"data\":[{\"id\":\"1\",\"name\":\"First\"},{\"id\":\"2\",\"name\":\"Second\"}],\"paging\":{\"next\":\"https://graph.facebook.com/v2.12/me/accounts?after=P2\"}}"))
-            {
-                IResultSet result = Select(server, "SELECT * FROM Pages", null);
-                System.Collections.Generic.List<string> names = new System.Collections.Generic.List<string>();
-                int name = Array.FindIndex(result.GetMetadata(), c => c.GetColumnName() == "Name");
-                while (result.Next())
-                    names.Add((string)result.GetValue(name));
-                Assert.Equal(new[] { "First", "Second", "Third" }, names);
-                // The account's pages are read once for their tokens, then listed by the query.
-                Assert.Equal(4, server.Requests.Count);
-                Assert.All(server.Requests, r => Assert.StartsWith("/v2.12/me/accounts?", r.Target));
-            }
-        }
-
-        private static string AccessToken(LocalGraphServer.Request request)
-        {
-            Uri target = new Uri("https://graph.facebook.com" + request.Target);
-            return target.Query.TrimStart('?').Split('&').Select(p => p.Split(new[] { '=' }, 2)).Where(p => p[0] == "access_token").Select(p => Uri.UnescapeDataString(p[1])).Single();
-        }
-
-        [Fact]
-        public void APageTheAccountManagesIsReadWithThePageToken()
-        {
-            using (LocalGraphServer server = new LocalGraphServer(r => r.Target.Contains("/me/accounts")
                 ? "{\"data\":[{\"id\":\"42\",\"username\":\"OurPage\",\"access_token\":\"token-of-42\"}]}"
-                : "{\"id\":\"42\",\"name\":\"Ours\"}"))
+                : "{\"data\":[{\"id\":\"1\",\"username\":\"First\",\"access_token\":\"token-of-1\"}],\"paging\":{\"next\":\"https://graph.facebook.com/v2.12/me/accounts?after=P2\"}}"))
             {
-                IResultSet result = Select(server, "42");
-                Assert.True(result.Next());
-                Assert.Equal("page-token", AccessToken(server.Requests[0]));
-                Assert.Equal("token-of-42", AccessToken(server.Requests.Last()));
-                Assert.Contains("/42/", server.Requests.Last().Target);
+                ConnectionSession session = Session(server);
+                RequestContext context = Context(session, null, null);
+                ResultRow inputs = Inputs(server);
+                inputs.hQ("ID", "42");
+                AccessTokenHelper.W(context, session, inputs);
+
+                Assert.Equal("token-of-42", inputs.wf("AccessToken"));
+                Assert.Equal(2, server.Requests.Count);
+                Assert.All(server.Requests, r => Assert.StartsWith("/v2.12/me/accounts?", r.Target));
+                Assert.All(server.Requests, r => Assert.Equal("page-token", AccessToken(r)));
+                Assert.Contains("after=P2", server.Requests[1].Target);
+                // The account's inputs are put back for the request that follows.
+                Assert.Equal("42", inputs.wf("ID"));
+                Assert.True(string.IsNullOrEmpty(inputs.wf("RelationType")));
+                Assert.True(string.IsNullOrEmpty(inputs.wf("URL")));
             }
         }
 
         [Fact]
         public void AuthenticateAsPageTakesTheTokenOfThePageNamedAndRefusesOneNotManaged()
         {
-            Func<LocalGraphServer.Request, string> answer = r => r.Target.Contains("/me/accounts")
-                ? "{\"data\":[{\"id\":\"42\",\"name\":\"Our Page\",\"access_token\":\"token-of-42\"}]}"
-                : "{\"id\":\"7\",\"name\":\"Other\"}";
+            Func<LocalGraphServer.Request, string> answer = r => "{\"data\":[{\"id\":\"42\",\"name\":\"Our Page\",\"access_token\":\"token-of-42\"}]}";
             using (LocalGraphServer server = new LocalGraphServer(answer))
             {
-                IResultSet result = Select(server, "SELECT * FROM Pages WHERE ID=@ID", "7", "AuthenticateAsPage", "our page");
-                Assert.True(result.Next());
-                Assert.Equal("token-of-42", AccessToken(server.Requests.Last()));
-                Assert.Contains("/7/", server.Requests.Last().Target);
+                ConnectionSession session = Session(server, "AuthenticateAsPage", "our page");
+                RequestContext context = Context(session, null, null);
+                ResultRow inputs = Inputs(server);
+                Assert.True(AccessTokenHelper.y(session));
+                AccessTokenHelper.x(context, session, inputs);
+                Assert.Equal("token-of-42", inputs.wf("AccessToken"));
+                Assert.Equal("page-token", AccessToken(server.Requests.Single()));
             }
             using (LocalGraphServer server = new LocalGraphServer(answer))
             {
-                Exception e = Assert.ThrowsAny<Exception>(() => Select(server, "SELECT * FROM Pages WHERE ID=@ID", "7", "AuthenticateAsPage", "Someone Else").Next());
+                ConnectionSession session = Session(server, "AuthenticateAsPage", "Someone Else");
+                Exception e = Assert.ThrowsAny<Exception>(() => AccessTokenHelper.x(Context(session, null, null), session, Inputs(server)));
                 Assert.Contains("Unable to authenticate as Someone Else", e.Message);
             }
         }

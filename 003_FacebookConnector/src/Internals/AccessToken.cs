@@ -1,10 +1,8 @@
 namespace FacebookConnector
 {
 	/// <summary>
-	/// The name the operations call OAuthSettingsBuilder by (y, x, b, P, G, W are its members under
-	/// the callers' names). F is the one step that does not hand on: ApplyConnectionProperties first
-	/// decrypts the embedded client secret, hidden data that is not decoded here, and so fails on every
-	/// call; F copies the same connection settings into the request without that step.
+	/// The name the operations call OAuthSettingsBuilder by (y, x, b, F, P, G, W are its members under
+	/// the callers' names).
 	/// </summary>
 	internal static class AccessTokenHelper
 	{
@@ -47,33 +45,10 @@ namespace FacebookConnector
 			OAuthSettingsBuilder.ApplyHttpTestFile(context, connection, parameters);
 		}
 
-		/// <summary>Copies the connection settings a request needs into its inputs (ApplyConnectionProperties without the embedded client).</summary>
+		/// <summary>Copies the connection settings a request needs into its inputs, the embedded client's first.</summary>
 		public static void F(IRequestContext context, IParameterBag parameters)
 		{
-			ConnectionSession connection = context.wh("connection") as ConnectionSession;
-			if (connection == null)
-			{
-				return;
-			}
-			DataTypeConverter.CopyConnectionProperties(parameters, connection);
-			parameters.Set("sensitiveurlparams", "access_token");
-			Copy(connection, "oauthaccesstoken", parameters, "AccessToken");
-			Copy(connection, "usemanagedsecurityapi", parameters, "UseManagedSecurityAPI");
-			Copy(connection, "version", parameters, "Version");
-			Copy(connection, "useappsecretproof", parameters, "UseAppsecretProof");
-			Copy(connection, "oauthclientid", parameters, "client_id");
-			Copy(connection, "oauthclientsecret", parameters, "client_secret");
-			Copy(connection, "target", parameters, "Target");
-			Copy(connection, "searchterms", parameters, "SearchTerms");
-		}
-
-		private static void Copy(ConnectionSession connection, string property, IParameterBag parameters, string name)
-		{
-			string value = connection.GetConnectionProperty(property);
-			if (!Strings.vN(value))
-			{
-				parameters.hQ(name, value);
-			}
+			OAuthSettingsBuilder.ApplyConnectionProperties(context, parameters);
 		}
 
 		/// <summary>The search terms: the SearchTerms input, else the connection's.</summary>

@@ -114,7 +114,7 @@ namespace FacebookConnector
 		/// <summary>Text from the bytes of the embedded client key: hidden data, not decoded here.</summary>
 		public static string GetString(byte[] value)
 		{
-			throw new NotSupportedException("The embedded client credentials are not decoded by this build; set OAuthClientId and OAuthClientSecret or OAuthAccessToken.");
+			throw new NotSupportedException("The embedded client secret is hidden data and is not decoded by this build.");
 		}
 	}
 }
