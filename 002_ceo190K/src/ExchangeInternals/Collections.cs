@@ -25,13 +25,14 @@ namespace ceo190K {
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
 		public Cursor C() { return new Cursor(ToArray()); }
 
-		internal sealed class Cursor : IDisposable {
+		internal sealed class Cursor : ItE<T>, IDisposable {
 			private readonly T[] items;
 			private int index = -1;
 
 			public Cursor(T[] items) { this.items = items; }
 			public bool MoveNext() { return ++index < items.Length; }
 			public T get_Current() { return items[index]; }
+			T ItE<T>.Current { get { return items[index]; } }
 			public void Dispose() { }
 		}
 	}
@@ -62,6 +63,10 @@ namespace ceo190K {
 			base.Remove(key);
 			return value;
 		}
+		/// <summary>The count of entries.</summary>
+		public int m() { return Count; }
+		/// <summary>A cursor over the keys.</summary>
+		public IOF I() { return new IOF(Keys); }
 		public TValue tk(TKey key, TValue value) {
 			object previous = base[key];
 			base[key] = value;

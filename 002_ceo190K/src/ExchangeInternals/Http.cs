@@ -257,6 +257,8 @@ namespace ceo190K {
 		}
 		/// <summary>The message.</summary>
 		public string r() { return Message; }
+		/// <summary>The code.</summary>
+		public string S() { return Code; }
 	}
 
 	/// <summary>An operation failure wrapping the error that caused it.</summary>

@@ -8,7 +8,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A text slot filled by a helper: Ut reads it.</summary>
-	internal sealed class Xu {
+	internal class Xu : Xs {
 		internal string value = "";
 
 		public string Ut() {
@@ -34,7 +34,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class CP : KListing<ColumnInfo> {
+	internal class CP : KListing<ColumnInfo>, CN<ColumnInfo> {
 		public CP() : base(null) { }
 
 		public CP(ColumnInfo[] columns) : base(columns) { }
@@ -59,6 +59,9 @@ namespace ceo190K {
 
 		public ColumnInfo N(int i) { return items[i]; }
 
+		/// <summary>Whether a column of that name is listed.</summary>
+		public bool H(string name) { return r(name) != null; }
+
 		/// <summary>Whether the column at a place is a key column.</summary>
 		public bool Jm(int i) { return items[i].GetIsKey(); }
 
@@ -76,7 +79,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Helpers over the parsed statement and the table metadata.</summary>
-	internal static class ms {
+	internal static partial class ms {
 		/// <summary>
 		/// Reads the column name and the compared value of one criteria into column and value. The
 		/// column may stand on either side; an IN list gives its values joined by "||". False when

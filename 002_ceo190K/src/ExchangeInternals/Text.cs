@@ -18,6 +18,14 @@ namespace ceo190K {
 		internal void Set(string value) { text.Clear().Append(value); }
 		public int T() { return text.Length; }
 		public char f(int index) { return text[index]; }
+		/// <summary>Cuts the text to a length (0 empties it).</summary>
+		public void E(int length) { text.Length = length; }
+		/// <summary>Inserts text at a place.</summary>
+		public ItP yM(int index, string value) { text.Insert(index, value); return this; }
+		/// <summary>The place where the text last holds a value, or -1.</summary>
+		public int N(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
+		/// <summary>Removes the characters from begin to end (end excluded).</summary>
+		public ItP C(int begin, int end) { text.Remove(begin, end - begin); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 
@@ -49,6 +57,15 @@ namespace ceo190K {
 	internal static class AL {
 		public static bool fM(string value) {
 			return value == null || value.Length == 0;
+		}
+		/// <summary>A text escaped for a URL (a query option's value).</summary>
+		public static string ff(string value) {
+			return Uri.EscapeDataString(value ?? "");
+		}
+		/// <summary>A number read from text (invariant culture), or the default when it is empty or no number.</summary>
+		public static double C(string value, double defaultValue) {
+			double number;
+			return double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : defaultValue;
 		}
 		public static bool tS(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);

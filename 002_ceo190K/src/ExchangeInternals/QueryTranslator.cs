@@ -1,0 +1,103 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>The states of the query translator (Vjs) that its file uses without declaring.</summary>
+	internal partial class Vjs {
+		/// <summary>What a COUNT in the select list asks for: nothing, the count alone, or the count beside the rows.</summary>
+		internal enum eK { calcNone, calcRows, calcSelevAndRows }
+
+		/// <summary>What became of one criteria: turned into a filter (eval), taken otherwise (handled), or left for the engine (skipsql).</summary>
+		internal enum ex { eval, handled, skipsql }
+	}
+
+	/// <summary>
+	/// One side of a comparison as the translator reads it: its kind (D), its text (C: a column's service
+	/// name or a literal's value, null for NULL), its column (T) and, for an IN list, its values (l).
+	/// </summary>
+	internal class Xs {
+		public ms.Gl D;
+		public string C;
+		public ColumnInfo T;
+		public INb<string> l;
+	}
+
+	internal static partial class ms {
+		/// <summary>The kinds of a comparison's side.</summary>
+		internal enum Gl { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
+
+		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
+		public static Xs Z(SqlValueExpression expression, Xs operand) {
+			SqlValue value = expression.GetValue();
+			operand.D = Kind(value);
+			operand.C = value.IsNull() ? null : value.GetValueAsString();
+			return operand;
+		}
+
+		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
+		public static Xs Tm(SqlExpressionList list, Xs operand) {
+			operand.l = new INb<string>();
+			operand.D = Gl.STRING_CONSTANT;
+			operand.C = "";
+			bool first = true;
+			foreach (SqlExpression item in list.GetExprList()) {
+				SqlValue value = item.Evaluate();
+				if (first) {
+					operand.D = Kind(value);
+					first = false;
+				}
+				operand.l.Add(value.IsNull() ? null : value.GetValueAsString());
+			}
+			return operand;
+		}
+
+		private static Gl Kind(SqlValue value) {
+			switch (value.GetValueType()) {
+				case SqlValueType.NUMBER:
+					return Gl.NUMERIC_CONSTANT;
+				case SqlValueType.DATETIME:
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_DATE) return Gl.DATE_CONSTANT;
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_TIME) return Gl.TIME_CONSTANT;
+					return Gl.DATETIME_CONSTANT;
+				default:
+					return Gl.STRING_CONSTANT;
+			}
+		}
+	}
+
+	/// <summary>A cursor: MoveNext, then Current.</summary>
+	internal interface ItE<T> {
+		bool MoveNext();
+		T Current { get; }
+	}
+
+	/// <summary>A cursor over a map's keys: nM moves on, nd gives the key.</summary>
+	internal sealed class IOF {
+		private readonly IEnumerator keys;
+
+		public IOF(ICollection keys) {
+			this.keys = new ArrayList(keys).GetEnumerator();
+		}
+		public bool nM() { return keys.MoveNext(); }
+		public object nd() { return keys.Current; }
+	}
+
+	/// <summary>A column listing asked whether it holds a column (H).</summary>
+	internal interface CN<T> {
+		bool H(string name);
+	}
+
+	/// <summary>Coded errors of the OData layer, from a format and its arguments.</summary>
+	internal static class gEV {
+		public static bA V(string code, string message, object[] arguments) {
+			return Vz.j(code, message, arguments);
+		}
+	}
+
+	/// <summary>Defaults of the OData layer: the aggregate functions a $apply takes.</summary>
+	internal static class Vtd {
+		public static string[] dcu = new string[] { "countdistinct", "average", "sum", "min", "max", "$count" };
+	}
+}
