@@ -89,6 +89,7 @@ namespace SharePoint.Tests
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
             else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), Between(body, "<rowLimit>", "</rowLimit>"), Between(body, "ListItemCollectionPositionNext=\"", "\""), out status);
+            else if (method == "UpdateListItems") result = UpdateListItems(Between(body, "<listName>", "</listName>"), Between(body, "<updates>", "</updates>"), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
             byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
             context.Response.StatusCode = status;
@@ -153,6 +154,47 @@ namespace SharePoint.Tests
                 xml.Append(" />");
             }
             return xml.Append("</rs:data></listitems>").ToString();
+        }
+
+        /// <summary>
+        /// Runs the methods of an UpdateListItems batch on the list's rows: New adds a row with the next
+        /// ID, Update sets the fields of the row of the ID, Delete removes it. Each result carries its
+        /// error code and the row as it stands after the method (ows_ fields).
+        /// </summary>
+        private string UpdateListItems(string listName, string updates, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> rows;
+            if (!Lists.TryGetValue(listName, out rows)) { status = 500; return Fault("List does not exist."); }
+            if (updates.TrimStart().StartsWith("&lt;")) updates = WebUtility.HtmlDecode(updates);
+            StringBuilder xml = new StringBuilder("<Results xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\">");
+            foreach (XElement method in XElement.Parse(updates).Elements("Method"))
+            {
+                string cmd = (string)method.Attribute("Cmd");
+                Dictionary<string, string> fields = method.Elements("Field").ToDictionary(f => (string)f.Attribute("Name"), f => f.Value);
+                string id;
+                fields.TryGetValue("ID", out id);
+                Dictionary<string, string> row = rows.FirstOrDefault(r => r.ContainsKey("ID") && r["ID"] == id);
+                string code = "0x00000000";
+                if (cmd == "New")
+                {
+                    row = new Dictionary<string, string>(fields);
+                    row["ID"] = (rows.Select(r => int.Parse(r["ID"])).DefaultIfEmpty(0).Max() + 1).ToString();
+                    rows.Add(row);
+                }
+                else if (row == null) code = "0x81020016";
+                else if (cmd == "Update") foreach (KeyValuePair<string, string> field in fields) row[field.Key] = field.Value;
+                else if (cmd == "Delete") rows.Remove(row);
+                xml.Append("<Result ID=\"" + (string)method.Attribute("ID") + "," + cmd + "\"><ErrorCode>" + code + "</ErrorCode>");
+                if (row != null && cmd != "Delete")
+                {
+                    xml.Append("<z:row xmlns:z=\"#RowsetSchema\"");
+                    foreach (KeyValuePair<string, string> field in row) xml.Append(" ows_" + field.Key + "=\"" + Esc(field.Value) + "\"");
+                    xml.Append(" />");
+                }
+                xml.Append("</Result>");
+            }
+            return xml.Append("</Results>").ToString();
         }
 
         /// <summary>Evaluates a CAML condition (And, Or, Eq, Neq, Gt, Geq, Lt, Leq, IsNull, IsNotNull, Contains, BeginsWith) on a row.</summary>

@@ -2,6 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Data;
+using System.Linq;
+using System.Net;
 using System.Data.CData.SharePoint;
 using EvdeFen.Sql;
 using ODataProvider;
@@ -200,6 +202,36 @@ namespace SharePoint.Tests
                 Assert.Equal(2, reader["ID"]);
                 Assert.Equal(0.9, reader["Done"]);
                 Assert.False(reader.Read());
+            }
+        }
+        private static int Change(SharePointConnection connection, string sql)
+        {
+            connection.Open();
+            SharePointConnection2 data = connection.GetConnectionSettings();
+            return data.CreateProviderInfo().GetStatement(data, (int)CommandType.Text, sql).Execute(new QueryParameterCollection()).GetRowsAffected();
+        }
+
+        [Fact]
+        public void InsertUpdateAndDeleteOnAListSendUpdateListItemsBatches()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                Assert.Equal(1, Change(connection, "INSERT INTO [Tasks] (Title, [% Complete]) VALUES ('Plan', 0.25)"));
+                string insert = server.Requests.Last().Body;
+                Assert.Contains("<listName>Tasks</listName>", insert);
+                Assert.Contains("<Method ID=\"0\" Cmd=\"New\"><Field Name=\"Title\">Plan</Field><Field Name=\"PercentComplete\">0.25</Field></Method>", WebUtility.HtmlDecode(insert));
+                Assert.Equal("4", server.Lists["Tasks"][3]["ID"]);
+
+                // Only the items the WHERE selects change, each by its ID.
+                Assert.Equal(2, Change(connection, "UPDATE [Tasks] SET [% Complete] = 1 WHERE Title = 'Write'"));
+                Assert.Equal(new[] { "1", "1", "0.9", "0.25" }, server.Lists["Tasks"].Select(r => r["PercentComplete"]).ToArray());
+                Assert.Contains("<Method ID=\"0\" Cmd=\"Update\"><Field Name=\"ID\">2</Field><Field Name=\"PercentComplete\">1</Field></Method>", WebUtility.HtmlDecode(server.Requests.Last().Body));
+
+                Assert.Equal(1, Change(connection, "DELETE FROM [Tasks] WHERE ID = 3"));
+                Assert.Contains("<Method ID=\"0\" Cmd=\"Delete\"><Field Name=\"ID\">3</Field></Method>", WebUtility.HtmlDecode(server.Requests.Last().Body));
+                Assert.Equal(new[] { "1", "2", "4" }, server.Lists["Tasks"].Select(r => r["ID"]).ToArray());
+                Assert.Equal(0, Change(connection, "DELETE FROM [Tasks] WHERE ID = 9"));
             }
         }
     }

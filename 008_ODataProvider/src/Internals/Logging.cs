@@ -100,6 +100,15 @@ namespace ODataProvider
 			File.Move(this.file, this.file + ".1");
 		}
 
+		/// <summary>The logger of the file, made (writing every level) when there is none yet.</summary>
+		public static Logger V(string file) { return Get(file) ?? n(file, int.MaxValue, null, 0); }
+
+		/// <summary>Writes the line when its level is within the verbosity.</summary>
+		public void a(int level, string message) { this.Write(level, message); }
+
+		/// <summary>Writes the formatted line when its level is within the verbosity.</summary>
+		public void a(int level, string format, params object[] values) { this.Write(level, string.Format(format, values)); }
+
 		/// <summary>Drops the logger of the name.</summary>
 		public static void Close(string name) { lock (loggers) if (name != null) loggers.Remove(name); }
 

@@ -69,6 +69,11 @@ namespace ODataProvider
 		/// <summary>A SELECT on the Lists view or on a list; other statements are not run by this data access.</summary>
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
 		{
+			SqlParser parsed = query.GetQuery();
+			if (parsed != null && (parsed.GetInsert() != null || parsed.GetUpdate() != null || parsed.GetDelete() != null) && parsed.GetStatement().GetTable() != null)
+			{
+				return new ResultSetOperation(Write(parsed, parameters));
+			}
 			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
 			if (select == null || select.GetTable() == null)
 			{
@@ -108,6 +113,102 @@ namespace ODataProvider
 				rows = rows.GetRange(Math.Min(offset, rows.Count), limit >= 0 ? Math.Min(limit, Math.Max(rows.Count - offset, 0)) : Math.Max(rows.Count - offset, 0));
 			}
 			return new RowsResultSet(Project(select, columns), rows.ToArray());
+		}
+
+		/// <summary>
+		/// INSERT, UPDATE and DELETE on a list run the list item operations (AddListItemActivity,
+		/// UpdateListItem, DeleteItemCall) with the connection's settings as their inputs, the list
+		/// and its columns under their internal names and each value with its column's type as its
+		/// format. UPDATE and DELETE change the items the WHERE selects, one request an item by its ID.
+		/// Gives the number of items changed.
+		/// </summary>
+		private int Write(SqlParser parsed, QueryParameterCollection parameters)
+		{
+			SqlStatement statement = parsed.GetStatement();
+			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
+			if (StringHelper.sN(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+			{
+				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
+			}
+			ColumnResolver listColumns = ReadListColumns(table);
+			ColumnInfo[] columns = listColumns.W();
+			if (parsed.GetInsert() != null)
+			{
+				int added = 0;
+				foreach (SqlCollection<SqlExpression> values in parsed.GetInsert().GetValues())
+				{
+					BuilderState input = OperationInputs(table);
+					SqlCollection<SqlColumn> names = statement.GetColumns();
+					for (int i = 0; i < names.Size(); i++)
+					{
+						AddValue(input, Column(columns, names.Get(i).GetColumnName()), Evaluate(values.Get(i), null, parameters));
+					}
+					new AddListItemActivity().Execute(new CommandArguments(input));
+					added++;
+				}
+				return added;
+			}
+			SqlQueryStatement select = SqlParser.Parse("SELECT * FROM [" + table + "]").GetSelect();
+			select.SetCriteria(statement.GetCriteria());
+			List<BuilderState> rows = ListItemRows(table, select, listColumns);
+			if (statement.GetCriteria() != null)
+			{
+				SqlExpression criteria = statement.GetCriteria();
+				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
+			}
+			ColumnInfo key = Array.Find(columns, c => c.GetIsKey());
+			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
+			foreach (BuilderState row in rows)
+			{
+				BuilderState input = OperationInputs(table);
+				input.AI("itemid", row.Dk(key.GetColumnName()));
+				if (parsed.GetDelete() != null)
+				{
+					new DeleteItemCall().Execute(new CommandArguments(input));
+					continue;
+				}
+				foreach (SqlColumn set in statement.GetColumns())
+				{
+					AddValue(input, Column(columns, set.GetColumnName()), Evaluate(set.GetValueExpr(), row, parameters));
+				}
+				new UpdateListItem().Execute(new CommandArguments(input));
+			}
+			return rows.Count;
+		}
+
+		private static ColumnInfo Column(ColumnInfo[] columns, string name)
+		{
+			ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), name));
+			if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", name);
+			return found;
+		}
+
+		/// <summary>A name#, value# and format# input of a list item operation: the column's internal name, the value as text, its data type.</summary>
+		private static void AddValue(BuilderState input, ColumnInfo column, object value)
+		{
+			input.AH("name", column.GetExtraInfo("internalcolumnname"));
+			input.AH("value", value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			input.AH("format", column.GetDataType() + "");
+		}
+
+		/// <summary>The inputs of a list item operation: the list, the site and the connection's credentials, authentication, timeout and proxy.</summary>
+		private BuilderState OperationInputs(string listName)
+		{
+			BuilderState input = new BuilderState();
+			input.AI("list", listName);
+			input.AI("siteurl", connection.GetConnectionProperty("URL"));
+			input.AI("user", connection.GetConnectionProperty("User") ?? "");
+			input.AI("password", connection.GetConnectionProperty("Password") ?? "");
+			input.AI("edition", (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant());
+			input.AI("authscheme", connection.GetConnectionProperty("AuthScheme") ?? "NTLM");
+			input.AI("timeout", connection.GetIntProperty("Timeout", 60) + "");
+			string[] proxy = { "ProxyServer", "proxy_server", "ProxyPort", "proxy_port", "ProxyUser", "proxy_user", "ProxyPassword", "proxy_password", "ProxyAuthScheme", "proxy_authscheme" };
+			for (int i = 0; i < proxy.Length; i += 2)
+			{
+				string value = connection.GetConnectionProperty(proxy[i]);
+				if (!StringHelper.GD(value)) input.AI(proxy[i + 1], value);
+			}
+			return input;
 		}
 
 		/// <summary>The rows in the order the ORDER BY gives (the lists, which GetListCollection gives unordered).</summary>

@@ -267,6 +267,38 @@ namespace ODataProvider
 
 		private BuilderState output = new BuilderState();
 		private readonly ValueList<BuilderState> rows = new ValueList<BuilderState>();
+		private readonly BuilderState input;
+		private string message;
+
+		public CommandArguments() : this(new BuilderState()) { }
+
+		/// <summary>Arguments whose inputs are the item's values (several under a name by index).</summary>
+		public CommandArguments(BuilderState input) { this.input = input; }
+
+		/// <summary>The (first) input under the name, or null.</summary>
+		public string DL(string name)
+		{
+			string value = this.input.Dk(name);
+			return value ?? this.GetString(name);
+		}
+
+		/// <summary>How many inputs stand under the name.</summary>
+		public int DE(string name) { return this.input.DM(name); }
+
+		/// <summary>The input under the name at the index, or null.</summary>
+		public string LQ(string name, int index) { return this.input.AC(name, index); }
+
+		/// <summary>Sets an output value of the item the operation fills.</summary>
+		public void LD(string name, string value) { this.output.AI(name, value); }
+
+		/// <summary>The message an operation reports when it is done.</summary>
+		public void Lv(string text, object details) { this.message = text; }
+
+		/// <summary>The message the operation reported last.</summary>
+		public string GetMessage() { return this.message; }
+
+		/// <summary>The rows the operation pushed.</summary>
+		public ValueList<BuilderState> GetRows() { return this.rows; }
 
 		/// <summary>A new item.</summary>
 		public BuilderState Qo() { return new BuilderState(); }

@@ -30,6 +30,15 @@ namespace ODataProvider
 		/// <summary>The value.</summary>
 		public DateTime GetValue() { return this.value; }
 
+		/// <summary>Reads the text in the format given (Java-style quoted literals allowed).</summary>
+		public static DateTimeParser xv(string text, string format)
+		{
+			return new DateTimeParser(DateTime.ParseExact(text, format, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces));
+		}
+
+		/// <summary>The value in universal time.</summary>
+		public DateTimeParser F() { return new DateTimeParser(this.value.ToUniversalTime()); }
+
 		/// <summary>The value in the format (custom .NET format).</summary>
 		public string Z(string format) { return this.value.ToString(format, CultureInfo.InvariantCulture); }
 	}
@@ -37,6 +46,13 @@ namespace ODataProvider
 	/// <summary>Reads booleans from text.</summary>
 	internal static class BooleanParser
 	{
+		/// <summary>The text as a whole number, 0 when it is empty or not a number.</summary>
+		public static long m(string text)
+		{
+			double value;
+			return double.TryParse((text ?? "").Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out value) ? (long)value : 0;
+		}
+
 		/// <summary>Whether the text means true ("true", "1", "yes", "on"; case ignored).</summary>
 		public static bool e(string text) { return StringHelper.sh(text, false); }
 

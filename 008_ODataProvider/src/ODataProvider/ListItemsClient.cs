@@ -397,7 +397,7 @@ namespace ODataProvider
 			{
 				batch.K("<Method ID=\"");
 				batch.P(method);
-				batch.K("");
+				batch.K("\" Cmd=\"");
 				if (moderate)
 				{
 					batch.K("Moderate");

@@ -41,7 +41,7 @@ namespace ODataProvider
       }
       client.JP("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.JP("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -186,10 +186,10 @@ namespace ODataProvider
           client.JP("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -306,7 +306,7 @@ namespace ODataProvider
       }
       client.pv("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.pv("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -451,10 +451,10 @@ namespace ODataProvider
           client.pv("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -571,7 +571,7 @@ namespace ODataProvider
       }
       client.Pe("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Pe("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -716,10 +716,10 @@ namespace ODataProvider
           client.Pe("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -836,7 +836,7 @@ namespace ODataProvider
         client.Gc("RecordToFile=\"" + recordFile + "\"");
       }
       client.Gc("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -981,10 +981,10 @@ namespace ODataProvider
           client.Gc("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -1108,7 +1108,7 @@ namespace ODataProvider
       }
       client.By("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.By("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1253,10 +1253,10 @@ namespace ODataProvider
           client.By("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -1363,7 +1363,7 @@ namespace ODataProvider
       }
       client.Js("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Js("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1508,10 +1508,10 @@ namespace ODataProvider
           client.Js("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL(""));
+        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("").ToLower();
+          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)

@@ -1,0 +1,337 @@
+using System;
+using System.Net;
+
+namespace ODataProvider
+{
+	/// <summary>The error a client component raises: the code and message of its SOAP client's error (909: an item of a batch failed).</summary>
+	internal class BatchException : Exception
+	{
+		private readonly int code;
+
+		public BatchException(int code, string message, Exception inner) : base(message, inner) { this.code = code; }
+
+		/// <summary>The error code.</summary>
+		public int G() { return this.code; }
+	}
+
+	/// <summary>The error an operation raises over a client error or with its own message.</summary>
+	internal class ClientException : Exception
+	{
+		public ClientException(string message) : base(message) { }
+
+		public ClientException(Exception inner) : base(inner == null ? "" : inner.Message, inner) { }
+	}
+
+	/// <summary>
+	/// The client component an operation configures (URL, timeout, credentials, authentication
+	/// scheme, free-form settings, firewall, proxy, client certificate) over one of the SOAP clients;
+	/// each component names these steps as its callers do. The proxy and a TUNNEL firewall go to the
+	/// transfer as a System.Net.WebProxy; the other settings go to the SOAP client as given.
+	/// </summary>
+	internal abstract class ClientComponent<T> where T : SharePointSoapClient
+	{
+		protected internal readonly T client;
+		private string firewallHost = "", firewallUser = "", firewallPassword = "";
+		private int firewallPort, firewallType;
+		private string proxyServer = "", proxyUser = "", proxyPassword = "";
+		private int proxyPort = 80, proxySsl, proxyScheme;
+		private bool proxyAuto;
+
+		protected ClientComponent(T client) { this.client = client; }
+
+		protected void SetUrl(string url) { this.client.SetSiteUrl(url ?? ""); }
+		protected void SetTimeout(int seconds) { this.client.bj(seconds); }
+		protected void SetUser(string user) { this.client.SetMethodName(user ?? ""); }
+		protected void SetPassword(string password) { this.client.SetMethodNamespace(password ?? ""); }
+		protected void SetAuthScheme(int scheme) { this.client.SetState(scheme); }
+		protected int GetAuthScheme() { return this.client.GetAuthenticationMode(); }
+
+		/// <summary>Reads or writes a setting given as "Name" or "Name=value"; a client error becomes a BatchException.</summary>
+		protected string Configure(string setting)
+		{
+			try { return this.client.Config(setting); }
+			catch (DirectoryException ex) { throw new BatchException(ex.G(), ex.Message, ex); }
+		}
+
+		/// <summary>Runs a request of the SOAP client; its error becomes a BatchException.</summary>
+		protected void Run(Action request)
+		{
+			try { request(); }
+			catch (DirectoryException ex) { throw new BatchException(ex.G(), ex.Message, ex); }
+		}
+
+		protected void ResetFirewall() { this.firewallHost = this.firewallUser = this.firewallPassword = ""; this.firewallPort = this.firewallType = 0; ApplyProxy(); }
+		protected void SetFirewallHost(string host) { this.firewallHost = host ?? ""; ApplyProxy(); }
+		protected void SetFirewallPort(int port) { this.firewallPort = port; ApplyProxy(); }
+		protected void SetFirewallUser(string user) { this.firewallUser = user ?? ""; ApplyProxy(); }
+		protected void SetFirewallPassword(string password) { this.firewallPassword = password ?? ""; ApplyProxy(); }
+		/// <summary>0 none, 1 tunnel, 2 SOCKS4, 3 SOCKS5.</summary>
+		protected void SetFirewallType(int type) { this.firewallType = type; this.client.GD(new object[] { type, this.firewallHost, this.firewallPort }); ApplyProxy(); }
+
+		protected void ResetProxy() { this.proxyServer = this.proxyUser = this.proxyPassword = ""; this.proxyPort = 80; this.proxyAuto = false; ApplyProxy(); }
+		protected void SetProxyServer(string server) { this.proxyServer = server ?? ""; ApplyProxy(); }
+		protected void SetProxyPort(int port) { this.proxyPort = port > 0 ? port : 80; ApplyProxy(); }
+		protected void SetProxyUser(string user) { this.proxyUser = user ?? ""; ApplyProxy(); }
+		protected void SetProxyPassword(string password) { this.proxyPassword = password ?? ""; ApplyProxy(); }
+		/// <summary>0 auto, 1 always, 2 never, 3 tunnel.</summary>
+		protected void SetProxySsl(int type) { this.proxySsl = type; }
+		/// <summary>0 Basic, 1 Digest, 2 proprietary, 3 none, 4 NTLM, 5 Negotiate.</summary>
+		protected void SetProxyAuthScheme(int scheme) { this.proxyScheme = scheme; ApplyProxy(); }
+		protected void SetProxyAuto(bool auto) { this.proxyAuto = auto; ApplyProxy(); }
+
+		/// <summary>The client certificate: its store type, store (file or name), password and subject.</summary>
+		protected void SetClientCertificate(int type, string store, string password, string subject)
+		{
+			this.client.l(new object[] { type, store, password, subject });
+		}
+
+		/// <summary>The proxy the transfer goes through: the proxy server, else a TUNNEL firewall, else the system's when auto, else none set.</summary>
+		private void ApplyProxy()
+		{
+			WebProxy proxy = null;
+			if (this.proxyServer.Length > 0)
+			{
+				proxy = new WebProxy(this.proxyServer, this.proxyPort);
+				if (this.proxyUser.Length > 0 && this.proxyScheme != 3) proxy.Credentials = new NetworkCredential(this.proxyUser, this.proxyPassword);
+			}
+			else if (this.firewallHost.Length > 0 && this.firewallType == 1)
+			{
+				proxy = new WebProxy(this.firewallHost, this.firewallPort > 0 ? this.firewallPort : 80);
+				if (this.firewallUser.Length > 0) proxy.Credentials = new NetworkCredential(this.firewallUser, this.firewallPassword);
+			}
+			if (proxy != null) this.client.rN(proxy);
+			else if (this.proxyAuto) this.client.rN(WebRequest.DefaultWebProxy);
+		}
+	}
+
+	/// <summary>
+	/// The list item component: the items of a list to add, update or delete in one
+	/// UpdateListItems batch (each item its field slots, a name and a value each), over ListItemsClient.
+	/// </summary>
+	internal sealed class IOptionWriterPublic : ClientComponent<ListItemsClient>
+	{
+		public IOptionWriterPublic(object owner) : base(new ListItemsClient(owner, owner)) { }
+
+		public void Pg(string url) { SetUrl(url); }
+		public void Pi(int seconds) { SetTimeout(seconds); }
+		public void PR(string user) { SetUser(user); }
+		public void Pt(string password) { SetPassword(password); }
+		public string Pe(string setting) { return Configure(setting); }
+		public void P(int scheme) { SetAuthScheme(scheme); }
+		public int a() { return GetAuthScheme(); }
+		public void Y() { ResetFirewall(); }
+		public void F(string host) { SetFirewallHost(host); }
+		public void O(int port) { SetFirewallPort(port); }
+		public void s(string user) { SetFirewallUser(user); }
+		public void W(string password) { SetFirewallPassword(password); }
+		public void m(int type) { SetFirewallType(type); }
+		public void h() { ResetProxy(); }
+		public void PA(string server) { SetProxyServer(server); }
+		public void PW(int port) { SetProxyPort(port); }
+		public void Ps(string user) { SetProxyUser(user); }
+		public void PF(string password) { SetProxyPassword(password); }
+		public void PO(int type) { SetProxySsl(type); }
+		public void PP(int scheme) { SetProxyAuthScheme(scheme); }
+		public void Pm(bool auto) { SetProxyAuto(auto); }
+		public void c(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+
+		/// <summary>The list the items belong to.</summary>
+		public void X(string list) { this.client.SetListName(list ?? ""); }
+
+		private FieldRecord Item(int item) { return (FieldRecord)this.client.GetResponseLength().O(item); }
+
+		/// <summary>Adds an item (with no field slots).</summary>
+		public void V() { this.client.GetResponseLength().Add(new FieldRecord()); }
+		/// <summary>The number of items.</summary>
+		public int q() { return this.client.GetResponseLength().a(); }
+		/// <summary>Sets the number of field slots of the item.</summary>
+		public void c(int item, int count) { Item(item).ResizeLists(count); }
+		/// <summary>The number of field slots of the item.</summary>
+		public int i(int item) { return Item(item).CountFields(); }
+		/// <summary>Selects the field slot of the item that e and i name and fill.</summary>
+		public void m(int item, int field) { Item(item).SetCursor(field); }
+		/// <summary>Names the selected field of the item.</summary>
+		public void e(int item, string name) { Item(item).SetName(name); }
+		/// <summary>The name of the selected field of the item.</summary>
+		public string e(int item) { return Item(item).GetName(); }
+		/// <summary>Sets the value of the selected field of the item.</summary>
+		public void i(int item, string value) { Item(item).SetValue(value); }
+
+		/// <summary>The value of the field of the item the last request gave back (ows_ names), "" when it has none.</summary>
+		public string G(int item, string field) { return this.client.FindMatchingValue(item, field); }
+
+		/// <summary>Adds the items to the list (a batch of New methods).</summary>
+		public void u() { Run(this.client.SendMessage); }
+		/// <summary>Updates the items of the list (a batch of Update methods).</summary>
+		public void na() { Run(this.client.GetCurrentNodeName); }
+		/// <summary>Deletes the items of the list (a batch of Delete methods).</summary>
+		public void M() { Run(this.client.GetResponse); }
+	}
+
+	/// <summary>The document component (check-in, check-out, copy, upload), configured as its callers name it.</summary>
+	internal sealed class DocumentBatch : ClientComponent<SharePointSoapClient>
+	{
+		public DocumentBatch() : this(null) { }
+		public DocumentBatch(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+
+		public void Js(string url) { SetUrl(url); }
+		public void Jr(int seconds) { SetTimeout(seconds); }
+		public void JX(string user) { SetUser(user); }
+		public void W(string password) { SetPassword(password); }
+		public string JP(string setting) { return Configure(setting); }
+		public void r(int scheme) { SetAuthScheme(scheme); }
+		public int r() { return GetAuthScheme(); }
+		public void s() { ResetFirewall(); }
+		public void b(string host) { SetFirewallHost(host); }
+		public void Y(int port) { SetFirewallPort(port); }
+		public void c(string user) { SetFirewallUser(user); }
+		public void i(string password) { SetFirewallPassword(password); }
+		public void X(int type) { SetFirewallType(type); }
+		public void X() { ResetProxy(); }
+		public void q(string server) { SetProxyServer(server); }
+		public void P(int port) { SetProxyPort(port); }
+		public void Z(string user) { SetProxyUser(user); }
+		public void u(string password) { SetProxyPassword(password); }
+		public void a(int type) { SetProxySsl(type); }
+		public void T(int scheme) { SetProxyAuthScheme(scheme); }
+		public void m(bool auto) { SetProxyAuto(auto); }
+		public void u(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+	}
+
+	/// <summary>The user and group component (UserGroup.asmx), configured as its callers name it.</summary>
+	internal sealed class DirectoryBatch : ClientComponent<SharePointSoapClient>
+	{
+		public DirectoryBatch() : this(null) { }
+		public DirectoryBatch(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+
+		public void pq(string url) { SetUrl(url); }
+		public void pu(int seconds) { SetTimeout(seconds); }
+		public void pl(string user) { SetUser(user); }
+		public void X(string password) { SetPassword(password); }
+		public string pv(string setting) { return Configure(setting); }
+		public void O(int scheme) { SetAuthScheme(scheme); }
+		public int W() { return GetAuthScheme(); }
+		public void s() { ResetFirewall(); }
+		public void Y(string host) { SetFirewallHost(host); }
+		public void u(int port) { SetFirewallPort(port); }
+		public void q(string user) { SetFirewallUser(user); }
+		public void a(string password) { SetFirewallPassword(password); }
+		public void W(int type) { SetFirewallType(type); }
+		public void c() { ResetProxy(); }
+		public void pn(string server) { SetProxyServer(server); }
+		public void pW(int port) { SetProxyPort(port); }
+		public void pY(string user) { SetProxyUser(user); }
+		public void pS(string password) { SetProxyPassword(password); }
+		public void pB(int type) { SetProxySsl(type); }
+		public void pO(int scheme) { SetProxyAuthScheme(scheme); }
+		public void pp(bool auto) { SetProxyAuto(auto); }
+		public void O(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+	}
+
+	/// <summary>The list component (Lists.asmx: lists and their columns), configured as its callers name it.</summary>
+	internal sealed class IOptionWriterGc : ClientComponent<ListService>
+	{
+		public IOptionWriterGc(object owner) : base(new ListService(owner, owner)) { }
+
+		public void Gy(string url) { SetUrl(url); }
+		public void GQ(int seconds) { SetTimeout(seconds); }
+		public void Gt(string user) { SetUser(user); }
+		public void GG(string password) { SetPassword(password); }
+		public string Gc(string setting) { return Configure(setting); }
+		public void G(int scheme) { SetAuthScheme(scheme); }
+		public int a() { return GetAuthScheme(); }
+		public void q() { ResetFirewall(); }
+		public void j(string host) { SetFirewallHost(host); }
+		public void Z(int port) { SetFirewallPort(port); }
+		public void GH(string user) { SetFirewallUser(user); }
+		public void N(string password) { SetFirewallPassword(password); }
+		public void K(int type) { SetFirewallType(type); }
+		public void h() { ResetProxy(); }
+		public void Ge(string server) { SetProxyServer(server); }
+		public void Gf(int port) { SetProxyPort(port); }
+		public void Gw(string user) { SetProxyUser(user); }
+		public void GR(string password) { SetProxyPassword(password); }
+		public void Gl(int type) { SetProxySsl(type); }
+		public void Gb(int scheme) { SetProxyAuthScheme(scheme); }
+		public void Ga(bool auto) { SetProxyAuto(auto); }
+		public void q(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+	}
+
+	/// <summary>The permissions component (Permissions.asmx), configured as its callers name it.</summary>
+	internal sealed class IOptionWriterBy : ClientComponent<PermissionsClient>
+	{
+		public IOptionWriterBy(object owner) : base(new PermissionsClient(owner, owner)) { }
+
+		public void BJ(string url) { SetUrl(url); }
+		public void Bv(int seconds) { SetTimeout(seconds); }
+		public void BS(string user) { SetUser(user); }
+		public void BE(string password) { SetPassword(password); }
+		public string By(string setting) { return Configure(setting); }
+		public void RB(int scheme) { SetAuthScheme(scheme); }
+		public int K() { return GetAuthScheme(); }
+		public void a() { ResetFirewall(); }
+		public void Rz(string host) { SetFirewallHost(host); }
+		public void Bx(int port) { SetFirewallPort(port); }
+		public void BU(string user) { SetFirewallUser(user); }
+		public void Bw(string password) { SetFirewallPassword(password); }
+		public void Rp(int type) { SetFirewallType(type); }
+		public void c() { ResetProxy(); }
+		public void BH(string server) { SetProxyServer(server); }
+		public void BI(int port) { SetProxyPort(port); }
+		public void BD(string user) { SetProxyUser(user); }
+		public void BC(string password) { SetProxyPassword(password); }
+		public void BQ(int type) { SetProxySsl(type); }
+		public void BL(int scheme) { SetProxyAuthScheme(scheme); }
+		public void BA(bool auto) { SetProxyAuto(auto); }
+		public void r(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+	}
+
+	/// <summary>The view and site component, configured as its callers name it.</summary>
+	internal sealed class IOptionWriterJs : ClientComponent<SharePointSoapClient>
+	{
+		public IOptionWriterJs(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+
+		public void Z(string url) { SetUrl(url); }
+		public void a(int seconds) { SetTimeout(seconds); }
+		public void Jr(string user) { SetUser(user); }
+		public void c(string password) { SetPassword(password); }
+		public string Js(string setting) { return Configure(setting); }
+		public void r(int scheme) { SetAuthScheme(scheme); }
+		public int q() { return GetAuthScheme(); }
+		public void m() { ResetFirewall(); }
+		public void X(string host) { SetFirewallHost(host); }
+		public void i(int port) { SetFirewallPort(port); }
+		public void Y(string user) { SetFirewallUser(user); }
+		public void b(string password) { SetFirewallPassword(password); }
+		public void s(int type) { SetFirewallType(type); }
+		public void c() { ResetProxy(); }
+		public void u(string server) { SetProxyServer(server); }
+		public void m(int port) { SetProxyPort(port); }
+		public void q(string user) { SetProxyUser(user); }
+		public void T(string password) { SetProxyPassword(password); }
+		public void P(int type) { SetProxySsl(type); }
+		public void N(int scheme) { SetProxyAuthScheme(scheme); }
+		public void W(bool auto) { SetProxyAuto(auto); }
+		public void m(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>Where a document or item stands: its site URL (q), its list or library (I) and its URL in it (a).</summary>
+	internal sealed class DocumentLocation
+	{
+		public string q;
+		public string I;
+		public string a;
+
+		public DocumentLocation() { }
+
+		public DocumentLocation(string siteUrl, string listName, string itemUrl)
+		{
+			this.q = siteUrl;
+			this.I = listName;
+			this.a = itemUrl;
+		}
+	}
+}

@@ -1,0 +1,116 @@
+using System;
+using System.Collections.Generic;
+using System.Security.Cryptography;
+
+namespace ODataProvider
+{
+	internal static partial class StringHelper
+	{
+		private static readonly string[] certificateStoreTypes = { "USER", "MACHINE", "PFXFILE", "PFXBLOB", "JKSFILE", "JKSBLOB", "PEMKEY_FILE", "PEMKEY_BLOB", "PUBLIC_KEY_FILE", "PUBLIC_KEY_BLOB", "SSHPUBLIC_KEY_BLOB", "P7BFILE", "P7BBLOB", "SSHPUBLIC_KEY_FILE", "PPKFILE", "PPKBLOB", "XMLFILE", "XMLBLOB" };
+
+		/// <summary>The number of a client certificate store type by name (USER 0, MACHINE 1, PFXFILE 2 ...); none given is USER, an unknown name -1.</summary>
+		public static int WY(string name)
+		{
+			if (GD(name)) return 0;
+			return Array.IndexOf(certificateStoreTypes, name.Trim().ToUpperInvariant());
+		}
+
+		/// <summary>The text as the log writes it: line breaks kept, other control characters left out.</summary>
+		public static string WV(string text)
+		{
+			if (text == null) return "";
+			System.Text.StringBuilder result = new System.Text.StringBuilder(text.Length);
+			foreach (char c in text) if (!char.IsControl(c) || c == '\r' || c == '\n' || c == '\t') result.Append(c);
+			return result.ToString();
+		}
+
+		/// <summary>The URL-encoded text decoded.</summary>
+		public static string GN(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
+
+		/// <summary>The text as an integer, 0 when it is not one.</summary>
+		public static int GR(string text) { return (int)BooleanParser.m(text); }
+
+		/// <summary>Whether the operations send through the framework's own HTTP client (they do: the clients' transfer is HttpWebRequest).</summary>
+		public static bool b() { return true; }
+
+		/// <summary>
+		/// Prepares the framework's HTTP client for the operation: the server certificate is checked
+		/// against the operation's sslcert input (CertificateFilter) for the requests that follow.
+		/// </summary>
+		public static void UL(CommandArguments args, object listener)
+		{
+			string accepted = args == null ? null : args.DL("sslcert");
+			if (GD(accepted)) return;
+			System.Net.ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) =>
+				CertificateFilter.F(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
+		}
+	}
+
+	/// <summary>The server certificate check of an operation: its sslcert input names the certificate to take.</summary>
+	internal static class CertificateFilter
+	{
+		/// <summary>
+		/// Whether the server certificate is taken: "*" takes any; TRUSTED (or none) keeps the
+		/// platform's answer; else the certificate must be the one given as PEM or base64, or match
+		/// its SHA-1 or MD5 thumbprint (hex, colons or spaces allowed).
+		/// </summary>
+		public static bool F(CommandArguments args, byte[] certificate, bool accepted)
+		{
+			string wanted = args == null ? null : args.DL("sslcert");
+			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
+			if (wanted.Trim() == "*") return true;
+			if (certificate == null) return false;
+			string body = wanted.Replace("-----BEGIN CERTIFICATE-----", "").Replace("-----END CERTIFICATE-----", "").Replace("\r", "").Replace("\n", "").Trim();
+			try { if (Convert.ToBase64String(certificate) == body) return true; } catch (FormatException) { }
+			string hex = wanted.Replace(":", "").Replace(" ", "").Trim();
+			using (SHA1 sha1 = SHA1.Create()) if (string.Equals(BitConverter.ToString(sha1.ComputeHash(certificate)).Replace("-", ""), hex, StringComparison.OrdinalIgnoreCase)) return true;
+			using (MD5 md5 = MD5.Create()) if (string.Equals(BitConverter.ToString(md5.ComputeHash(certificate)).Replace("-", ""), hex, StringComparison.OrdinalIgnoreCase)) return true;
+			return false;
+		}
+	}
+
+	/// <summary>The inputs every operation of a provider alias takes, for its description.</summary>
+	internal static class DescriptionBuilder
+	{
+		/// <summary>The description elements of the inputs common to the alias's operations (none beyond the schemas the operations add).</summary>
+		public static string a(string alias) { return ""; }
+	}
+
+	/// <summary>The SharePoint Online security cookies kept per site by the online sign-in.</summary>
+	internal static class CookieFactory
+	{
+		private static readonly Dictionary<string, string> cookies = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+
+		/// <summary>The cookies kept for the site, "" when it has none (no online sign-in reached it).</summary>
+		public static string tH(string siteUrl)
+		{
+			lock (cookies)
+			{
+				string value;
+				return cookies.TryGetValue(siteUrl ?? "", out value) ? value : "";
+			}
+		}
+	}
+
+	/// <summary>
+	/// Runs a request script of the operations and keeps its result item or its error. The script
+	/// runtime is not in the first commit, so every request ends in an error that says so.
+	/// </summary>
+	internal sealed class QueryRunner
+	{
+		private Exception error;
+		private BuilderState result = new BuilderState();
+
+		public void r(string request)
+		{
+			this.result = new BuilderState();
+			this.error = new ClientException("The request cannot be run: there is no script runtime. " + request);
+		}
+
+		/// <summary>The error of the last request, or null.</summary>
+		public Exception b() { return this.error; }
+
+		/// <summary>The result item of the last request.</summary>
+		public BuilderState q() { return this.result; }
+	}
+}
