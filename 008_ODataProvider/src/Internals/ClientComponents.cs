@@ -164,6 +164,9 @@ namespace ODataProvider
 		public void u() { Run(this.client.SendMessage); }
 		/// <summary>Updates the items of the list (a batch of Update methods).</summary>
 		public void na() { Run(this.client.GetCurrentNodeName); }
+		/// <summary>Deletes the attachment (its URL) of the item of the list (DeleteAttachment).</summary>
+		public void DeleteAttachment(string itemId, string url) { Run(() => this.client.DeleteAttachment(itemId, url)); }
+
 		/// <summary>Deletes the items of the list (a batch of Delete methods).</summary>
 		public void M() { Run(this.client.GetResponse); }
 	}
@@ -199,10 +202,21 @@ namespace ODataProvider
 	}
 
 	/// <summary>The user and group component (UserGroup.asmx), configured as its callers name it.</summary>
-	internal sealed class DirectoryBatch : ClientComponent<SharePointSoapClient>
+	internal sealed class DirectoryBatch : ClientComponent<DirectoryClient>
 	{
 		public DirectoryBatch() : this(null) { }
-		public DirectoryBatch(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+		public DirectoryBatch(object owner) : base(new DirectoryClient(owner, owner)) { }
+
+		/// <summary>Removes the group from the site (RemoveGroup).</summary>
+		public void RemoveGroup(string group) { Run(() => this.client.RemoveGroup(group)); }
+		/// <summary>Removes the role from the site (RemoveRole).</summary>
+		public void RemoveRole(string role) { Run(() => this.client.SelectNode(role)); }
+		/// <summary>Removes the user from the site (RemoveUserFromSite).</summary>
+		public void RemoveUser(string loginName) { Run(() => this.client.AppendRequest(loginName)); }
+		/// <summary>Removes the user from the group (RemoveUserFromGroup).</summary>
+		public void RemoveUserFromGroup(string group, string loginName) { Run(() => this.client.RemoveUserFromGroup(group, loginName)); }
+		/// <summary>Removes the user from the role (RemoveUserFromRole).</summary>
+		public void RemoveUserFromRole(string role, string loginName) { Run(() => this.client.RemoveUserFromRole(role, loginName)); }
 
 		public void pq(string url) { SetUrl(url); }
 		public void pu(int seconds) { SetTimeout(seconds); }
@@ -232,6 +246,20 @@ namespace ODataProvider
 	internal sealed class IOptionWriterGc : ClientComponent<ListService>
 	{
 		public IOptionWriterGc(object owner) : base(new ListService(owner, owner)) { }
+
+		/// <summary>Deletes the list (DeleteList).</summary>
+		public void DeleteList(string list) { Run(() => this.client.SetSoapAction(list)); }
+
+		/// <summary>Deletes the column of the list (UpdateList with the field among its deleteFields).</summary>
+		public void DeleteListColumn(string list, string column)
+		{
+			QueryOptions field = new QueryOptions();
+			field.SetLabel(column);
+			field.SetPageSize(1);
+			this.client.GetCurrentNodeName().Clear();
+			this.client.GetCurrentNodeName().Add(field);
+			Run(() => this.client.SetMethodNamespace(list));
+		}
 
 		public void Gy(string url) { SetUrl(url); }
 		public void GQ(int seconds) { SetTimeout(seconds); }

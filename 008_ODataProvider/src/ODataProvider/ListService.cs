@@ -298,7 +298,7 @@ namespace ODataProvider {
                 }
                 output.K("<Method ID=\"");
                 output.P(index + 1);
-                output.K("");
+                output.K("\" Cmd=\"");
                 output.K(action);
                 output.K("\">");
                 if(!field.IsDirty()) {
