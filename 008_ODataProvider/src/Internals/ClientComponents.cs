@@ -164,6 +164,9 @@ namespace ODataProvider
 		public void u() { Run(this.client.SendMessage); }
 		/// <summary>Updates the items of the list (a batch of Update methods).</summary>
 		public void na() { Run(this.client.GetCurrentNodeName); }
+		/// <summary>Adds the file as an attachment of the item of the list (AddAttachment).</summary>
+		public void u(string itemId, string file) { Run(() => this.client.AddAttachment(itemId, file)); }
+
 		/// <summary>Deletes the attachment (its URL) of the item of the list (DeleteAttachment).</summary>
 		public void DeleteAttachment(string itemId, string url) { Run(() => this.client.DeleteAttachment(itemId, url)); }
 

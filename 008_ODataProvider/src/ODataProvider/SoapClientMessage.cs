@@ -68,6 +68,10 @@ namespace ODataProvider
 			{
 				return this.GetResponseText();
 			}
+			else if (parameter.r("SOAPResponse") && parameter.m())
+			{
+				return ByteUtils.JY(this.Im());
+			}
 			else if (parameter.r("MethodAttributes"))
 			{
 				if (parameter.m())
