@@ -220,6 +220,14 @@ namespace ODataProvider
 		public void RemoveUserFromGroup(string group, string loginName) { Run(() => this.client.RemoveUserFromGroup(group, loginName)); }
 		/// <summary>Removes the user from the role (RemoveUserFromRole).</summary>
 		public void RemoveUserFromRole(string role, string loginName) { Run(() => this.client.RemoveUserFromRole(role, loginName)); }
+		/// <summary>Lists the users of the site, of the UserGroup or of the UserRole setting (GetUserCollection*); each reaches the owner.</summary>
+		public void X() { Run(() => this.client.GetRequestLength()); }
+		/// <summary>Lists the roles of the site (GetRolesAndPermissionsForSite).</summary>
+		public void e() { Run(() => this.client.GetItemCount()); }
+		/// <summary>Lists the roles of the user (GetRoleCollectionFromUser).</summary>
+		public void pz(string loginName) { Run(() => this.client.LoadUserRoles(loginName)); }
+		/// <summary>Lists the roles of the group (GetRoleCollectionFromGroup).</summary>
+		public void pX(string group) { Run(() => this.client.LoadGroupRoles(group)); }
 
 		public void pq(string url) { SetUrl(url); }
 		public void pu(int seconds) { SetTimeout(seconds); }

@@ -5,7 +5,7 @@ namespace ODataProvider {
 /// Roles reported through AddRole are buffered first and only written after the batch call and its
 /// diagnostics finish.
 /// </summary>
-internal class ListRoles : ConnectionCommandBase, IUserCallback {
+internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
   private EventQueue roles = new EventQueue();
   private DirectoryBatch batch;
   private CommandArguments context;
@@ -73,7 +73,7 @@ internal class ListRoles : ConnectionCommandBase, IUserCallback {
     context.Qy();
   } // WriteRole
 
-  public void ReportInfo(int code,string message) {
+  public void IL(int code,string message) {
   } // ReportInfo
 
   /// <summary>
@@ -89,14 +89,14 @@ internal class ListRoles : ConnectionCommandBase, IUserCallback {
   public void OnStatusText(string text) {
   } // OnStatusText
 
-  public void OnRecord(string first,string second,string third,string fourth,string fifth) {
+  public void xt(string first,string second,string third,string fourth,string fifth) {
   } // OnRecord
 
   /// <summary>
   /// Callback from the batch, buffered in the order it arrives and written once Execute finishes
   /// the call.
   /// </summary>
-  public void AddRole(string description,bool isHidden,string id,string name,long permissions,string roleType) {
+  public void J(string description,bool isHidden,string id,string name,long permissions,string roleType) {
     RoleInfo role;
     role = new RoleInfo();
     role.description = description;
@@ -108,7 +108,7 @@ internal class ListRoles : ConnectionCommandBase, IUserCallback {
     this.roles.Add(role);
   } // AddRole
 
-  public void OnItem(string email,string id,bool isDomainGroup,bool isSiteAdmin,string loginName,string name,string notes,string securityId) {
+  public void U(string email,string id,bool isDomainGroup,bool isSiteAdmin,string loginName,string name,string notes,string securityId) {
   } // OnItem
 
 } // ListRoles

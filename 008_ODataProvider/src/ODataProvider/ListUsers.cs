@@ -4,7 +4,7 @@ namespace ODataProvider {
 /// <summary>
 /// Users reported through AddUser are buffered and written after the batch call has completed.
 /// </summary>
-internal class ListUsers : ConnectionCommandBase, IUserCallback {
+internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
   EventQueue users = new EventQueue();
   DirectoryBatch batch;
   CommandArguments context;
@@ -75,7 +75,7 @@ internal class ListUsers : ConnectionCommandBase, IUserCallback {
     context.Qy();
   } // WriteUser
 
-  public void ReportInfo(int code,string message) {
+  public void IL(int code,string message) {
   } // ReportInfo
 
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
@@ -87,17 +87,17 @@ internal class ListUsers : ConnectionCommandBase, IUserCallback {
   public void OnStatusText(string text) {
   } // OnStatusText
 
-  public void OnRecord(string first,string second,string third,string fourth,string fifth) {
+  public void xt(string first,string second,string third,string fourth,string fifth) {
   } // OnRecord
 
-  public void OnGroupRecord(string description,bool flag,string id,string name,long permissions,string type) {
+  public void J(string description,bool flag,string id,string name,long permissions,string type) {
   } // OnGroupRecord
 
   /// <summary>
   /// Callback from the batch. Every field is copied, so a null argument replaces the empty-string
   /// default in UserInfo.
   /// </summary>
-  public void AddUser(string email,string id,bool isDomainGroup,bool isSiteAdmin,string loginName,string name,string notes,string securityId) {
+  public void U(string email,string id,bool isDomainGroup,bool isSiteAdmin,string loginName,string name,string notes,string securityId) {
     UserInfo user = new UserInfo();
     user.email = email;
     user.id = id;
