@@ -228,6 +228,24 @@ namespace ODataProvider
 		public void pz(string loginName) { Run(() => this.client.LoadUserRoles(loginName)); }
 		/// <summary>Lists the roles of the group (GetRoleCollectionFromGroup).</summary>
 		public void pX(string group) { Run(() => this.client.LoadGroupRoles(group)); }
+		/// <summary>Adds a user to the component's users (to add to a group or role, or to update).</summary>
+		public void m() { this.client.GetSiteUrl().Add(new ListFieldInfo()); }
+		private ListFieldInfo User(int index) { return (ListFieldInfo)this.client.GetSiteUrl().O(index); }
+		/// <summary>The name, login name, email and notes of the user at the index.</summary>
+		public void Y(int index, string name) { User(index).SetDescription(name); }
+		public void X(int index, string loginName) { User(index).SetGroup(loginName); }
+		public void j(int index, string email) { User(index).SetName(email); }
+		public void m(int index, string notes) { User(index).SetDefaultValue(notes); }
+		public string pE(int index) { return User(index).GetDescription(); }
+		public string pk(int index) { return User(index).GetGroup(); }
+		public string pH(int index) { return User(index).GetName(); }
+		public string pt(int index) { return User(index).GetDefaultValue(); }
+		/// <summary>Updates each of the users (UpdateUserInfo).</summary>
+		public void oW() { Run(() => this.client.GetSoapVersion()); }
+		/// <summary>Adds the users to the group (AddUserCollectionToGroup).</summary>
+		public void pf(string group) { Run(() => this.client.ApplyNamespacePrefix(group)); }
+		/// <summary>Adds the users to the role (AddUserCollectionToRole).</summary>
+		public void pm(string role) { Run(() => this.client.AddUsersToRole(role)); }
 
 		public void pq(string url) { SetUrl(url); }
 		public void pu(int seconds) { SetTimeout(seconds); }
@@ -296,10 +314,38 @@ namespace ODataProvider
 		public void q(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
 	}
 
-	/// <summary>The permissions component (Permissions.asmx), configured as its callers name it.</summary>
-	internal sealed class IOptionWriterBy : ClientComponent<PermissionsClient>
+	/// <summary>
+	/// The view component (Views.asmx: a list's views, one view to get, add or update), configured
+	/// as its callers name it; a component made without an owner holds one view's values.
+	/// </summary>
+	internal sealed class IOptionWriterBy : ClientComponent<ListViewOperations>
 	{
-		public IOptionWriterBy(object owner) : base(new PermissionsClient(owner, owner)) { }
+		public IOptionWriterBy() : this(null) { }
+		public IOptionWriterBy(object owner) : base(new ListViewOperations(owner, owner)) { }
+
+		/// <summary>The list, view id, display name, fields, query, type and default flag of the view.</summary>
+		public void Bg(string list) { this.client.GetAttributeValue(list ?? ""); }
+		public void Bf(string viewId) { this.client.SetViewId(viewId ?? ""); }
+		public void Bk(string name) { this.client.SetViewName(name ?? ""); }
+		public void Bn(string fields) { this.client.SetViewFields(fields ?? ""); }
+		public void BM(string query) { this.client.SetQuery(query ?? ""); }
+		public void Bo(string type) { this.client.SetSoapAction(type ?? ""); }
+		public void Bt(bool isDefault) { this.client.SetFormBasedAuth(isDefault); }
+		public string P() { return this.client.GetResponseText(); }
+		public string O() { return this.client.GetCurrentPath(); }
+		public string T() { return this.client.GetSoapVersion(); }
+		public string l() { return this.client.GetParameterList(); }
+		public string m() { return this.client.SendMessage(); }
+		public string q() { return this.client.GetCurrentNodeName(); }
+		public bool W() { return this.client.GetRequestText(); }
+		/// <summary>Adds the view (AddView).</summary>
+		public void X() { Run(() => this.client.LoadRequestDocument()); }
+		/// <summary>Reads the view of the view id (GetView).</summary>
+		public void i() { Run(() => this.client.GetFaultCode()); }
+		/// <summary>Lists the list's views (GetViewCollection); each reaches the owner.</summary>
+		public void s() { Run(() => this.client.GetFaultString()); }
+		/// <summary>Updates the view (UpdateView).</summary>
+		public void d() { Run(() => this.client.GetFaultDetailCode()); }
 
 		public void BJ(string url) { SetUrl(url); }
 		public void Bv(int seconds) { SetTimeout(seconds); }
@@ -325,10 +371,10 @@ namespace ODataProvider
 		public void r(int type, string store, string password, string subject) { SetClientCertificate(type, store, password, subject); }
 	}
 
-	/// <summary>The view and site component, configured as its callers name it.</summary>
-	internal sealed class IOptionWriterJs : ClientComponent<SharePointSoapClient>
+	/// <summary>The permissions component (Permissions.asmx), configured as its callers name it.</summary>
+	internal sealed class IOptionWriterJs : ClientComponent<PermissionsClient>
 	{
-		public IOptionWriterJs(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+		public IOptionWriterJs(object owner) : base(new PermissionsClient(owner, owner)) { }
 
 		public void Z(string url) { SetUrl(url); }
 		public void a(int seconds) { SetTimeout(seconds); }

@@ -47,6 +47,8 @@ namespace ODataProvider
 
 		/// <summary>Puts the value at the index.</summary>
 		public void h(object value, int index) { this[index] = value; }
+		/// <summary>Inserts the value at the index (the ones from there on move up).</summary>
+		public void l(object value, int index) { this.Insert(index, value); }
 
 		/// <summary>Adds all entries of the other list.</summary>
 		public void vv(EventQueue other) { this.AddRange(other); }

@@ -3,7 +3,7 @@ namespace ODataProvider{
 /// <summary>
 /// Adds one user per loginname# entry to the named role, then reports the first user.
 /// </summary>
-internal class AddUsersToRoleActivity : ConnectionCommandBase, IUserCallback{
+internal class AddUsersToRoleActivity : ConnectionCommandBase, IDirectoryListener{
 private DirectoryBatch batch=null;
 private CommandArguments context=null;
 public void Execute(CommandArguments args) {
@@ -48,11 +48,11 @@ return "<mirorel:info desc='Adds usres to a group on the SharePoint site.'>"
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name=loginname#         desc='The login name of the user.' required='true' /><input name=name#              desc='The name of the role to be added.'/><input name=email#             desc='The email address of the user.' /><input name=notes#             desc='Optional notes concerning the user.' /><input name=role               desc='The name of the role to add users to.' required='true' /><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=name              desc='The name of the role to be added.'/><output name=loginname         desc='The login name of the user.' /><output name=email             desc='The email address of the user.' /><output name=notes             desc='Optional notes concerning the user.' /><output name=role              desc='The name of the role to add users to.' /></mirorel:info>";
 }
-public void OnIndexText(int index, string text) {
+public void IL(int index, string text) {
 }
-public void OnUserText(string first, string second, string third, string fourth, string fifth) {
+public void xt(string first, string second, string third, string fourth, string fifth) {
 }
-public void OnUserDetails(string name, bool flag, string first, string second, long number, string third) {
+public void J(string name, bool flag, string first, string second, long number, string third) {
 }
 /// <summary>
 /// Exceptions while checking are swallowed, leaving the prior accept decision.
@@ -65,6 +65,6 @@ accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }
 public void OnWarning(string text) {
 }
-public void OnUserFlags(string first, string second, bool firstFlag, bool secondFlag, string third, string fourth, string fifth, string sixth) {
+public void U(string first, string second, bool firstFlag, bool secondFlag, string third, string fourth, string fifth, string sixth) {
 }}
 }

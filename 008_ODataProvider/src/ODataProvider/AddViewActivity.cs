@@ -3,7 +3,7 @@ namespace ODataProvider {
 /// <summary>
 /// Adds a view to a list and returns the view as the server reports it.
 /// </summary>
-internal class AddViewActivity : ConnectionCommandBase, IViewCallback {
+internal class AddViewActivity : ConnectionCommandBase, ListViewSink {
 private CommandArguments context=null;
 public void Execute(CommandArguments args) {
 context=args;
@@ -47,7 +47,7 @@ return "<mirorel:info description='Adds a document to the specified document lib
 +DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=name             desc='The name of the view.' required='true'/><input name=list             desc='The list to add the view to.' required='true'/><input name=fields           desc='Fields the view exposes.'/><input name=isdefault        desc='Boolean indicating if the view is the default view.' default='false'/><input name=query            desc='A query for the view.'/><input name=type             desc='The type view.' values='CALENDAR, GRID, HTML' default='HTML' /><output name=result          desc='Boolean value indicating whether the operation was successful.' /><output name=viewid          desc='The id of the view.'/><output name=name            desc='The name of the view.' required='true'/><output name=list            desc='The list to add the view to.' required='true'/><output name=fields          desc='Fields the view exposes.'/><output name=isdefault       desc='Boolean indicating if the view is the default view.' default='false'/><output name=query           desc='A query for the view.'/><output name=type            desc='The type view.' values='Calendar, Grid, Html' default='Html'/></mirorel:info>";}
-public void OnIndexText(int index,string text){
+public void IJ(int index,string text){
 }
 /// <summary>
 /// A checking error is swallowed and the incoming accept flag is kept.
@@ -60,6 +60,6 @@ accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }
 public void OnWarning(string text) {
 }
-public void OnViewFlag(string first, string second, string third, string fourth, bool flag) {
+public void xR(string first, string second, string third, string fourth, bool flag) {
 }
 }}

@@ -5,7 +5,7 @@ namespace ODataProvider {
 /// Views come either from a single lookup by view id or from the callbacks, and are sorted by name
 /// before output.
 /// </summary>
-internal class ListViews : ConnectionCommandBase,IViewCallback {
+internal class ListViews : ConnectionCommandBase,ListViewSink {
   private EventQueue views = new EventQueue();
   private string listName = "";
   private CommandArguments context;
@@ -106,7 +106,7 @@ internal class ListViews : ConnectionCommandBase,IViewCallback {
     result = sorted;
     return result;
   }
-  public void OnStatusCode(int code,string text) {
+  public void IJ(int code,string text) {
   } // OnStatusCode
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
@@ -120,7 +120,7 @@ internal class ListViews : ConnectionCommandBase,IViewCallback {
   /// Each view reported by the callback is stamped with the current list name, because the callback
   /// does not supply it.
   /// </summary>
-  public void AddView(string viewId,string name,string fields,string query,bool isDefault) {
+  public void xR(string viewId,string name,string fields,string query,bool isDefault) {
     IOptionWriterBy view;
     view = new IOptionWriterBy();
     view.Bf(viewId);

@@ -5,13 +5,13 @@ namespace ODataProvider
 	/// <summary>
 	/// Command that updates a user; empty inputs leave the user's existing values unchanged.
 	/// </summary>
-	class UpdateUser : ConnectionCommandBase, IUserCallback
+	class UpdateUser : ConnectionCommandBase, IDirectoryListener
 	{
 		private DirectoryBatch request;
 		private CommandArguments context;
 		public void Execute(CommandArguments args)
 		{
-			context = args; request = new DirectoryBatch((IUserCallback)this);
+			context = args; request = new DirectoryBatch((IDirectoryListener)this);
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
 			if (!StringHelper.b())
 			{
@@ -74,15 +74,15 @@ namespace ODataProvider
 			         + "</mirorel:info>";
 			return info;
 		}
-		public void OnCode(int code, string text)
+		public void IL(int code, string text)
 		{
 
 		}
-		public void OnTextField(string first, string second, string third, string fourth, string fifth)
+		public void xt(string first, string second, string third, string fourth, string fifth)
 		{
 
 		}
-		public void OnLongField(string name, bool flag, string first, string second, long value, string third)
+		public void J(string name, bool flag, string first, string second, long value, string third)
 		{
 
 		}
@@ -106,7 +106,7 @@ namespace ODataProvider
 		{
 
 		}
-		public void OnRecord(string first, string second, bool flag1, bool flag2, string third, string fourth, string fifth, string sixth)
+		public void U(string first, string second, bool flag1, bool flag2, string third, string fourth, string fifth, string sixth)
 		{
 
 		}

@@ -5,12 +5,12 @@ namespace ODataProvider
 	/// <summary>
 	/// Command that updates a view and returns the view as the service now stores it.
 	/// </summary>
-	class UpdateView : ConnectionCommandBase, IViewCallback
+	class UpdateView : ConnectionCommandBase, ListViewSink
 	{
 		private CommandArguments context;
 		public void Execute(CommandArguments args)
 		{
-			context = args; var request = new IOptionWriterBy((IViewCallback)this);
+			context = args; var request = new IOptionWriterBy((ListViewSink)this);
 			SharePointConnectionBuilder.WriteOptionsBy(args, request);
 			if (!StringHelper.b())
 			{
@@ -74,7 +74,7 @@ namespace ODataProvider
 			         + "</mirorel:info>";
 			return info;
 		}
-		public void OnCode(int code, string text)
+		public void IJ(int code, string text)
 		{
 
 		}
@@ -94,7 +94,7 @@ namespace ODataProvider
 		{
 
 		}
-		public void OnFlagField(string first, string second, string third, string fourth, bool flag)
+		public void xR(string first, string second, string third, string fourth, bool flag)
 		{
 
 		}
