@@ -32,6 +32,8 @@ namespace SharePoint.Tests
         /// <summary>The fields of a list: XML attributes of its Field elements (Name, DisplayName, Type, Required, ...), and Default as its child.</summary>
         public readonly Dictionary<string, List<Dictionary<string, string>>> Fields = new Dictionary<string, List<Dictionary<string, string>>>();
         public readonly string Url;
+        /// <summary>The site's groups and their users: XML attributes of their User elements (ID, Name, LoginName, Email, ...).</summary>
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Groups = new Dictionary<string, List<Dictionary<string, string>>>();
 
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
@@ -85,7 +87,8 @@ namespace SharePoint.Tests
             string method = action.Substring(action.LastIndexOf('/') + 1);
             string result;
             int status = 200;
-            if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
+            if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
+            else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
             else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), Between(body, "<rowLimit>", "</rowLimit>"), Between(body, "ListItemCollectionPositionNext=\"", "\""), out status);
@@ -110,6 +113,23 @@ namespace SharePoint.Tests
                     + "\" Description=\"The " + Esc(list.Key) + " list\" ServerTemplate=\"100\" BaseType=\"0\" Created=\"20240101 10:00:00\" Modified=\"20240102 11:00:00\" ItemCount=\"" + list.Value.Count + "\" Hidden=\"False\" />");
             }
             return xml.Append("</Lists>").ToString();
+        }
+
+        /// <summary>The users of the group (GetUserCollectionFromGroup) or of all groups (GetUserCollectionFromSite).</summary>
+        private string Users(string method, string groupName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> users;
+            if (method == "GetUserCollectionFromSite") users = Groups.Values.SelectMany(g => g).GroupBy(u => u["LoginName"]).Select(g => g.First()).ToList();
+            else if (method != "GetUserCollectionFromGroup" || !Groups.TryGetValue(groupName, out users)) { status = 500; return Fault("Group cannot be found."); }
+            StringBuilder xml = new StringBuilder("<" + method + " xmlns=\"http://schemas.microsoft.com/sharepoint/soap/directory/\"><Users>");
+            foreach (Dictionary<string, string> user in users)
+            {
+                xml.Append("<User");
+                foreach (KeyValuePair<string, string> attribute in user) xml.Append(" " + attribute.Key + "=\"" + Esc(attribute.Value) + "\"");
+                xml.Append(" />");
+            }
+            return xml.Append("</Users></" + method + ">").ToString();
         }
 
         private string List(string listName, out int status)

@@ -234,5 +234,36 @@ namespace SharePoint.Tests
                 Assert.Equal(0, Change(connection, "DELETE FROM [Tasks] WHERE ID = 9"));
             }
         }
+
+        [Fact]
+        public void TheUsersViewListsTheUsersOfTheGroupItsWhereGives()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Groups["Members"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "ID", "7" }, { "Sid", "S-1-5-21-7" }, { "Name", "Ann" }, { "LoginName", "i:0#.w|corp\\ann" }, { "Email", "ann@corp.test" }, { "Notes", "" }, { "IsSiteAdmin", "True" }, { "IsDomainGroup", "False" } },
+                    new Dictionary<string, string> { { "ID", "9" }, { "Sid", "S-1-5-21-9" }, { "Name", "Bob" }, { "LoginName", "i:0#.w|corp\\bob" }, { "Email", "bob@corp.test" }, { "Notes", "new" }, { "IsSiteAdmin", "False" }, { "IsDomainGroup", "False" } } };
+                server.Groups["Owners"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "ID", "1" }, { "Sid", "S-1-5-21-1" }, { "Name", "Carl" }, { "LoginName", "i:0#.w|corp\\carl" }, { "Email", "" }, { "Notes", "" }, { "IsSiteAdmin", "True" }, { "IsDomainGroup", "False" } } };
+                using (SharePointDataReader reader = Run(connection, "SELECT Name, LoginName, Email, IsSiteAdmin FROM Users WHERE [Group] = 'Members' ORDER BY Name DESC"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Bob", reader["Name"]);
+                    Assert.Equal("i:0#.w|corp\\bob", reader["LoginName"]);
+                    Assert.Equal(false, reader["IsSiteAdmin"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("Ann", reader["Name"]);
+                    Assert.Equal("ann@corp.test", reader["Email"]);
+                    Assert.Equal(true, reader["IsSiteAdmin"]);
+                    Assert.False(reader.Read());
+                }
+                LocalSharePointServer.Request request = server.Requests.Last();
+                Assert.Equal("/sites/test/_vti_bin/UserGroup.asmx", request.Path);
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/directory/GetUserCollectionFromGroup", request.SoapAction.Trim('"'));
+                Assert.Contains("<groupName>Members</groupName>", request.Body);
+                Assert.Contains("Group cannot be found", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT Name FROM Users WHERE [Group] = 'Nobody'")).Message);
+            }
+        }
     }
 }

@@ -63,6 +63,8 @@ namespace ODataProvider
 
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
 		{
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
+			if (operationView != null) return ViewColumns(operationView[1], operationView[0]);
 			return StringHelper.sN(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
 		}
 
@@ -90,11 +92,17 @@ namespace ODataProvider
 			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
 			if (StringHelper.sN(table, ListsView))
 			{
 				columns = ListsColumns();
 				rows = ListsRows();
 				rows = Order(rows, select);
+			}
+			else if (operationView != null)
+			{
+				columns = ViewColumns(operationView[1], operationView[0]);
+				rows = Order(OperationRows(operationView, select.GetCriteria(), parameters), select);
 			}
 			else
 			{
@@ -365,14 +373,54 @@ namespace ODataProvider
 		/// <summary>The columns of the Lists view as its script in the SOAP schema declares them (name, type, key, description).</summary>
 		private static ColumnInfo[] ListsColumns()
 		{
-			string script = SharePointCatalog.ForCatalog("SOAP").GetScript("LISTS.RSD");
+			return ViewColumns("LISTS.RSD", ListsView);
+		}
+
+		/// <summary>The columns of a view as its script in the SOAP schema declares them (name, without the # of a writable one, type, key, description).</summary>
+		private static ColumnInfo[] ViewColumns(string scriptName, string view)
+		{
+			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(scriptName);
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (Match attr in Regex.Matches(script ?? "", "<attr\\s+name=\"([^\"]+)\"\\s+xs:type=\"([^\"]+)\"[^>]*?(key=\"true\")?[^>]*?desc=\"([^\"]*)\""))
 			{
-				string name = attr.Groups[1].Value;
-				columns.Add(ColumnInfoFactory.o("", "SOAP", ListsView, name, "2000", columns.Count, attr.Groups[2].Value, attr.Groups[3].Success, true, "", attr.Groups[4].Value, "", "", false, null, false));
+				string name = attr.Groups[1].Value.TrimEnd('#');
+				columns.Add(ColumnInfoFactory.o("", "SOAP", view, name, "2000", columns.Count, attr.Groups[2].Value, attr.Groups[3].Success, true, "", attr.Groups[4].Value, "", "", false, null, false));
 			}
 			return columns.ToArray();
+		}
+
+		/// <summary>
+		/// The views the site's directory operations answer, as their scripts call them: the view, its
+		/// script, and the inputs (the WHERE gives them by =) the operation takes.
+		/// </summary>
+		private static readonly string[][] OperationViews =
+		{
+			new string[] { "Users", "USERS.RSD", "Group", "Role" },
+			new string[] { "Roles", "ROLES.RSD", "UserName", "GroupName" },
+		};
+
+		/// <summary>
+		/// The rows of a view its operation gives (ListUsers, ListRoles), run with the connection's
+		/// settings and the inputs the WHERE gives; each row carries the inputs, as the WHERE names them.
+		/// </summary>
+		private List<BuilderState> OperationRows(string[] view, SqlExpression criteria, QueryParameterCollection parameters)
+		{
+			BuilderState input = OperationInputs(null);
+			for (int i = 2; i < view.Length; i++)
+			{
+				SqlExpression given = criteria == null ? null : ColumnInfoProvider.G(criteria, view[i], false);
+				if (given != null) input.AI(view[i], Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture));
+			}
+			CommandArguments args = new CommandArguments(input);
+			if (view[0] == "Users") new ListUsers().Execute(args);
+			else new ListRoles().Execute(args);
+			List<BuilderState> rows = new List<BuilderState>();
+			foreach (BuilderState row in args.GetRows())
+			{
+				for (int i = 2; i < view.Length; i++) if (input.Dk(view[i]) != null) row.AI(view[i], input.Dk(view[i]));
+				rows.Add(row);
+			}
+			return rows;
 		}
 
 		/// <summary>
