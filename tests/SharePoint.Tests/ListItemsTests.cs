@@ -12,12 +12,14 @@ namespace SharePoint.Tests
     /// </summary>
     public class ListItemsTests
     {
-        private sealed class Rows : ListCallbackTarget
+        private sealed class Rows : IJsonStringWriter
         {
             public readonly List<string[]> Items = new List<string[]>();
-            public void MQ(string fileName) { }
-            public void xk(int row, string id, string title, string created) { Items.Add(new[] { id, title, created }); }
-            public void IH(int code, string message) { }
+            public void WriteString(string fileName) { }
+            public void WriteTriple(int row, string id, string title, string created) { Items.Add(new[] { id, title, created }); }
+            public void WriteNumbered(int code, string message) { }
+            public void WritePacked(byte[] data, string name, string type, string value, bool[] flags) { }
+            public void WriteTail(string value) { }
         }
 
         private static ColumnInfo Column(string name, string internalName, string type)

@@ -517,13 +517,15 @@ namespace ODataProvider
 		}
 
 		/// <summary>Counts the items the list item client reads.</summary>
-		private sealed class ItemReader : ListCallbackTarget
+		private sealed class ItemReader : IJsonStringWriter
 		{
 			public int Count;
 
-			public void MQ(string fileName) { }
-			public void xk(int row, string id, string title, string created) { Count++; }
-			public void IH(int code, string message) { }
+			public void WriteString(string fileName) { }
+			public void WriteTriple(int row, string id, string title, string created) { Count++; }
+			public void WriteNumbered(int code, string message) { }
+			public void WritePacked(byte[] data, string name, string type, string value, bool[] flags) { }
+			public void WriteTail(string value) { }
 		}
 	}
 }

@@ -1,16 +1,5 @@
 namespace ODataProvider
 {
-	/// <summary>Receives what ListItemsClient reads: uploaded files, list item rows, status.</summary>
-	internal interface ListCallbackTarget
-	{
-		void MQ(string fileName);
-		void xk(int row, string id, string title, string created);
-		void IH(int code, string message);
-	}
-}
-
-namespace ODataProvider
-{
 	/// <summary>Receives the views ListViewOperations reads, and its status lines.</summary>
 	internal interface ListViewSink
 	{

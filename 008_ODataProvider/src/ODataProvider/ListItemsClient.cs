@@ -18,7 +18,7 @@ namespace ODataProvider
 		private bool allowLocalFile;
 		private bool dateInUtc;
 		private ObjectList2 items = new ObjectList2();
-		private ListCallbackTarget callbackTarget = null;
+		private IJsonStringWriter callbackTarget = null;
 		private ByteBuffer listName = new ByteBuffer();
 		private ByteBuffer query = new ByteBuffer();
 		private ByteBuffer nextPageToken = new ByteBuffer();
@@ -32,9 +32,9 @@ namespace ODataProvider
 		private ByteStream inputStream = null;
 		public ListItemsClient(object owner, object context) : base(owner, context)
 		{
-			if (owner is ListCallbackTarget)
+			if (owner is IJsonStringWriter)
 			{
-				callbackTarget = (ListCallbackTarget) owner;
+				callbackTarget = (IJsonStringWriter) owner;
 			}
 			try
 			{
@@ -498,21 +498,21 @@ namespace ODataProvider
 		{
 			if (callbackTarget != null)
 			{
-				callbackTarget.MQ(aa);
+				callbackTarget.WriteString(aa);
 			}
 		}
 		public void ForwardRowResult(int aa, string ab, string ac, string ad)
 		{
 			if (callbackTarget != null)
 			{
-				callbackTarget.xk(aa, ab, ac, ad);
+				callbackTarget.WriteTriple(aa, ab, ac, ad);
 			}
 		}
 		public override void OnStringValue(int aa, string ab)
 		{
 			if (callbackTarget != null)
 			{
-				callbackTarget.IH(aa, ab);
+				callbackTarget.WriteNumbered(aa, ab);
 			}
 		}
 		protected internal override string ResolveAttribute(ODataProvider.IParameterSource parameter)
