@@ -37,18 +37,17 @@ namespace GoogleSheets {
 	/// Tables found for a name: s tells whether one of that name is in the list, O gives it;
 	/// t records the status code and text the list was last given.
 	/// </summary>
-	internal class TableInfoList {
-		private readonly List<TableInfo> tables = new List<TableInfo>();
+	internal class TableInfoList : MetadataList<TableInfo> {
 		public int StatusCode;
 		public string StatusText;
 
-		public TableInfoList() { }
-		public TableInfoList(TableInfo[] items) { if (items != null) tables.AddRange(items); }
+		public TableInfoList() : base(null) { }
+		public TableInfoList(TableInfo[] values) : base(values) { }
 
 		public bool s(string name) { return O(name) != null; }
 
 		public TableInfo O(string name) {
-			foreach (TableInfo table in tables) {
+			foreach (TableInfo table in items) {
 				if (string.Equals(table.GetTableName(), name, StringComparison.OrdinalIgnoreCase)) return table;
 			}
 			return null;
@@ -56,20 +55,10 @@ namespace GoogleSheets {
 
 		public void t(int code, string text) { StatusCode = code; StatusText = text; }
 
-		public void Add(TableInfo table) { tables.Add(table); }
-		public TableInfo[] ToArray() { return tables.ToArray(); }
-		public int Count() { return tables.Count; }
-		public TableInfo GetTable(int index) { return tables[index]; }
+		public TableInfo GetTable(int index) { return items[index]; }
 		/// <summary>Orders the tables by name.</summary>
-		public void Sort() { tables.Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
-		/// <summary>Keeps the tables whose SchemaName or TableName fits a LIKE pattern (kind 5), any case.</summary>
-		public void ApplyFilter(int kind, string pattern, string property) {
-			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex(ErrorContext.ToLikePattern(pattern), System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
-			tables.RemoveAll(delegate(TableInfo t) {
-				string value = ErrorContext.YP(property, "SchemaName") ? t.GetSchemaName() : t.GetTableName();
-				return value == null || !like.IsMatch(value);
-			});
-		}
+		public void Sort() { items.Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
+		protected override string Field(TableInfo t, string property) { return ErrorContext.YP(property, "SchemaName") ? t.GetSchemaName() : t.GetTableName(); }
 		public static implicit operator TableInfoList(TableInfo[] items) { return new TableInfoList(items); }
 	}
 
