@@ -13,20 +13,22 @@ namespace GoogleSheets.Tests {
 	/// procedures send their Drive request.
 	/// </summary>
 	public class DriveTests {
-		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
-		private const string Spreadsheet =
+		internal const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+		internal const string Spreadsheet =
 			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
 			"{\"properties\":{\"sheetId\":0,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
 		private const string Files =
 			"{\"files\":[{\"id\":\"" + Id + "\",\"name\":\"Budget\",\"mimeType\":\"application/vnd.google-apps.spreadsheet\",\"parents\":[\"root\"]}]}";
 
-		private static DataConnectionCore Connect(LocalSheetsServer server) {
+		/// <summary>A connection to the local service reached as the proxy, with more settings as name, value pairs (a null value is left out).</summary>
+		internal static DataConnectionCore Connect(LocalSheetsServer server, params string[] more) {
 			DataConnectionCore connection = new DataConnectionCore("net48");
 			System.Collections.Hashtable settings = new System.Collections.Hashtable();
 			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
 			settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
 			settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
 			settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+			for (int i = 0; i + 1 < more.Length; i += 2) if (more[i + 1] != null) settings[ErrorContext.SpacelessNormalize(more[i])] = more[i + 1];
 			connection.SetConnectionPropertyProvider(settings);
 			return connection;
 		}

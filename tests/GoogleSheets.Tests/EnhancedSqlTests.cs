@@ -13,10 +13,7 @@ namespace GoogleSheets.Tests {
 	/// (SupportEnhancedSQL, on by default); with the setting off it is refused.
 	/// </summary>
 	public class EnhancedSqlTests {
-		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
-		private const string Spreadsheet =
-			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
-			"{\"properties\":{\"sheetId\":0,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
+		private const string Id = DriveTests.Id;
 		private const string Values =
 			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\",\"City\"]," +
 			"[\"Bob\",\"31\",\"Oslo\"],[\"Ann\",\"27\",\"Rome\"],[\"Cid\",\"100\",\"Oslo\"],[\"Dee\",\"9\",\"Oslo\"]]}";
@@ -24,16 +21,8 @@ namespace GoogleSheets.Tests {
 		private static DataTable Select(string sql, string supportEnhancedSql) {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>
 				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? Values :
-				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
-				DataConnectionCore connection = new DataConnectionCore("net48");
-				System.Collections.Hashtable settings = new System.Collections.Hashtable();
-				settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
-				settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = Id;
-				settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
-				settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
-				settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
-				if (supportEnhancedSql != null) settings[ErrorContext.SpacelessNormalize("SupportEnhancedSQL")] = supportEnhancedSql;
-				connection.SetConnectionPropertyProvider(settings);
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? DriveTests.Spreadsheet : null)) {
+				DataConnectionCore connection = DriveTests.Connect(server, "Spreadsheet", Id, "SupportEnhancedSQL", supportEnhancedSql);
 				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
 				DataTable table = new DataTable();

@@ -12,7 +12,7 @@ namespace GoogleSheets.Tests {
 	/// local service reached as the proxy: each becomes the write request the operation builds.
 	/// </summary>
 	public class WriteTests {
-		private const string Id = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+		private const string Id = DriveTests.Id;
 		private const string Spreadsheet =
 			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
 			"{\"properties\":{\"sheetId\":7,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
@@ -30,14 +30,7 @@ namespace GoogleSheets.Tests {
 		}
 
 		private static int Run(LocalSheetsServer server, string sql) {
-			DataConnectionCore connection = new DataConnectionCore("net48");
-			System.Collections.Hashtable settings = new System.Collections.Hashtable();
-			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
-			settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = Id;
-			settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
-			settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
-			settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
-			connection.SetConnectionPropertyProvider(settings);
+			DataConnectionCore connection = DriveTests.Connect(server, "Spreadsheet", Id);
 			Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 			Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
 			IResultSet result = statement.ExecuteResultSet(new QueryParameterCollection());
