@@ -34,6 +34,8 @@ namespace SharePoint.Tests
         public readonly string Url;
         /// <summary>The site's groups and their users: XML attributes of their User elements (ID, Name, LoginName, Email, ...).</summary>
         public readonly Dictionary<string, List<Dictionary<string, string>>> Groups = new Dictionary<string, List<Dictionary<string, string>>>();
+        /// <summary>The attachment file names of a list item, under "list/itemid".</summary>
+        public readonly Dictionary<string, List<string>> Attachments = new Dictionary<string, List<string>>();
 
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
@@ -92,6 +94,7 @@ namespace SharePoint.Tests
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
             else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), Between(body, "<rowLimit>", "</rowLimit>"), Between(body, "ListItemCollectionPositionNext=\"", "\""), out status);
+            else if (method == "GetAttachmentCollection") result = AttachmentCollection(Between(body, "<listName>", "</listName>"), Between(body, "<listItemID>", "</listItemID>"), out status);
             else if (method == "UpdateListItems") result = UpdateListItems(Between(body, "<listName>", "</listName>"), Between(body, "<updates>", "</updates>"), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
             byte[] data = Encoding.UTF8.GetBytes(status == 200 ? Envelope("<" + method + "Response xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><" + method + "Result>" + result + "</" + method + "Result></" + method + "Response>") : result);
@@ -130,6 +133,15 @@ namespace SharePoint.Tests
                 xml.Append(" />");
             }
             return xml.Append("</Users></" + method + ">").ToString();
+        }
+
+        /// <summary>The URLs of the item's attachments.</summary>
+        private string AttachmentCollection(string listName, string itemId, out int status)
+        {
+            status = 200;
+            List<string> files;
+            if (!Attachments.TryGetValue(listName + "/" + itemId, out files)) { status = 500; return Fault("Item does not exist."); }
+            return "<Attachments>" + string.Concat(files.Select(f => "<Attachment>" + Esc(Url + "Lists/" + listName + "/Attachments/" + itemId + "/" + f) + "</Attachment>")) + "</Attachments>";
         }
 
         private string List(string listName, out int status)

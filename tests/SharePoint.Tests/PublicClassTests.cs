@@ -265,5 +265,31 @@ namespace SharePoint.Tests
                 Assert.Contains("Group cannot be found", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT Name FROM Users WHERE [Group] = 'Nobody'")).Message);
             }
         }
+
+        [Fact]
+        public void TheAttachmentsViewListsTheAttachmentsOfTheItemItsWhereGives()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Attachments["Tasks/2"] = new List<string> { "notes.txt", "plan.docx" };
+                using (SharePointDataReader reader = Run(connection, "SELECT Name, Url, ItemID FROM Attachments WHERE List = 'Tasks' AND ItemID = '2'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("notes.txt", reader["Name"]);
+                    Assert.Equal(server.Url + "Lists/Tasks/Attachments/2/notes.txt", reader["Url"]);
+                    Assert.Equal("2", reader["ItemID"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("plan.docx", reader["Name"]);
+                    Assert.False(reader.Read());
+                }
+                LocalSharePointServer.Request request = server.Requests.Last();
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/GetAttachmentCollection", request.SoapAction.Trim('"'));
+                Assert.Contains("<listItemID>2</listItemID>", request.Body);
+                int sent = server.Requests.Count;
+                Assert.Contains("Both a List and an ItemId", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM Attachments WHERE List = 'Tasks'")).Message);
+                Assert.Equal(sent, server.Requests.Count);
+            }
+        }
     }
 }

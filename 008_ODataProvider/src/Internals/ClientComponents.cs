@@ -169,6 +169,8 @@ namespace ODataProvider
 
 		/// <summary>Deletes the attachment (its URL) of the item of the list (DeleteAttachment).</summary>
 		public void DeleteAttachment(string itemId, string url) { Run(() => this.client.DeleteAttachment(itemId, url)); }
+		/// <summary>Lists the attachments (their URLs) of the item of the list (GetAttachmentCollection); each reaches the owner.</summary>
+		public void listAttachments(string itemId) { Run(() => this.client.GetAttachmentCollection(itemId)); }
 
 		/// <summary>Deletes the items of the list (a batch of Delete methods).</summary>
 		public void M() { Run(this.client.GetResponse); }

@@ -93,8 +93,8 @@ namespace ODataProvider
 		/// <summary>The first index of the text, or -1.</summary>
 		public int d(string text) { return this.Text().IndexOf(text, StringComparison.Ordinal); }
 
-		/// <summary>The first index of the text, or -1.</summary>
-		public int Kv(string text) { return this.d(text); }
+		/// <summary>The last index of the text, or -1 (a URL's last segment, a path's last attribute step).</summary>
+		public int Kv(string text) { return this.Text().LastIndexOf(text, StringComparison.Ordinal); }
 
 		/// <summary>The first index of the text at or after start, or -1.</summary>
 		public int kC(string text, int start) { return this.Text().IndexOf(text, start, StringComparison.Ordinal); }

@@ -12,29 +12,29 @@ namespace ODataProvider
 			this.rsbevent = rsbevent;
 			IOptionWriterPublic request = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(rsbevent, request);
-			if(StringHelper.usePlatformHttpClient())
+			if(StringHelper.b())
 			{
-				StringHelper.preparePlatformHttpClient(rsbevent, null);
-				request.setOptionalConnectionSetting("UsePlatformHTTPClient=true");
+				StringHelper.UL(rsbevent, null);
+				request.Pe("UsePlatformHTTPClient=true");
 			}
-			if(StringHelper.isEmpty(rsbevent.get("list")))
+			if(StringHelper.GD(rsbevent.DL("list")))
 			{
-				request.setListName(rsbevent.get("library"));
+				request.X(rsbevent.DL("library"));
 			}
 			else
 			{
-				request.setListName(rsbevent.get("list"));
+				request.X(rsbevent.DL("list"));
 			}
 
-			String cookieValue = request.setOptionalConnectionSetting("HttpCookies");
-			if (!StringHelper.isEmpty(cookieValue))
+			String cookieValue = request.Pe("HttpCookies");
+			if (!StringHelper.GD(cookieValue))
 			{
-				request.setOptionalConnectionSetting("HttpCookies="+cookieValue);
+				request.Pe("HttpCookies="+cookieValue);
 			}
 
 			try
 			{
-				request.listAttachments(rsbevent.get("itemid"));
+				request.listAttachments(rsbevent.DL("itemid"));
 			}
 			catch (BatchException e)
 			{
@@ -43,10 +43,10 @@ namespace ODataProvider
 			}
 			SharePointConnectionBuilder.LogDiagnostics(rsbevent, request);
 
-			for(int i = 0; i < mResults.size(); ++i)
+			for(int i = 0; i < mResults.F(); ++i)
 			{
-				rsbevent.put("url", (String)mResults.get(i));
-				rsbevent.cloneandexpire();
+				rsbevent.LD("url", (String)mResults.vJ(i));
+				rsbevent.Qy();
 			}
 		}
 
@@ -59,7 +59,7 @@ namespace ODataProvider
 		protected internal virtual String GetInfoXml()
 		{
 			String info = "<mirorel:info desc='Lists all the items in a list on a SharePoint site.'>" +
-													  DescriptionBuilder.build(SharePointConnectionBuilder.ProviderAlias) +
+													  DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
 													  SharePointConnectionBuilder.FullInputsSchema +
 													  SharePointConnectionBuilder.ListInputSchema +
 													  "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
@@ -89,7 +89,7 @@ namespace ODataProvider
 		public void WritePacked(byte[] data, String widths, String heights, String density, bool[] cancelflag)
 		{ 
             try {
-                cancelflag[0] = CertificateFilter.displayimage(rsbevent, data, cancelflag[0]);
+                cancelflag[0] = CertificateFilter.F(rsbevent, data, cancelflag[0]);
             } catch (System.Exception) { }
         }
 
