@@ -84,28 +84,6 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub ASlideShowBegunStepsAndEndsThroughTheAddInsSlideShowCode()
-        Dim Shp As PowerPoint.Shape = Nothing
-        Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
-        Pres.Slides.Add(2)
-        Dim Textbox As New Design.Textbox(Pres, Shp, "")
-        Textbox.RowNumber = 1
-        Dim LogBefore As Integer = _AddIn.LogText().Length
-
-        Pres.SlideShowSettings.Run()
-        Assert.NotNull(DPFW.SlideShow)
-        Pres.SlideShowWindow.View.Next()
-        Pres.SlideShowWindow.View.Exit()
-
-        Dim Log As String = _AddIn.LogText().Substring(LogBefore)
-        Assert.Null(DPFW.SlideShow)
-        Assert.Contains("SlideShowBegin " & Pres.FullName & " done.", Log)
-        Assert.Contains("StopSlideShow initiated", Log)
-        Assert.DoesNotContain("Error", Log)
-        Pres.Close()
-    End Sub
-
-    <Fact>
     Public Sub SavingADataPointPresentationSignsItUnlicensedAndTheSignatureSurvivesReopening()
         Dim Shp As PowerPoint.Shape = Nothing
         Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
@@ -124,7 +102,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub ASlideShowFillsATextboxFromItsXMLQuery()
+    Public Sub ASlideShowBegunStepsAndEndsAndFillsATextboxFromItsXMLQuery()
         Dim Shp As PowerPoint.Shape = Nothing
         Dim Pres As PowerPoint.Presentation = NewPresentationWithShape(Shp)
         Dim File As String = Path.Combine(Path.GetTempPath(), "dp-start-" & Guid.NewGuid().ToString("N") & ".xml")
@@ -144,12 +122,21 @@ Public Class StartTests
         Textbox.DataConnectionID = 2
         Textbox.Column = "Region"
         Textbox.RowNumber = 2
+        Pres.Slides.Add(2)
+        Dim LogBefore As Integer = _AddIn.LogText().Length
 
         Pres.SlideShowSettings.Run()
+        Assert.NotNull(DPFW.SlideShow)
         Dim Shown As String = Shp.TextFrame.TextRange.Text
+        Pres.SlideShowWindow.View.Next()
         Pres.SlideShowWindow.View.Exit()
 
+        Dim Log As String = _AddIn.LogText().Substring(LogBefore)
         Assert.Equal("South", Shown)
+        Assert.Null(DPFW.SlideShow)
+        Assert.Contains("SlideShowBegin " & Pres.FullName & " done.", Log)
+        Assert.Contains("StopSlideShow completely done!", Log)
+        Assert.DoesNotContain("Error", Log)
         Pres.Close()
         IO.File.Delete(File)
     End Sub
