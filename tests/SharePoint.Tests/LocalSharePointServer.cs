@@ -36,6 +36,8 @@ namespace SharePoint.Tests
         public readonly Dictionary<string, List<Dictionary<string, string>>> Groups = new Dictionary<string, List<Dictionary<string, string>>>();
         /// <summary>The attachment file names of a list item, under "list/itemid".</summary>
         public readonly Dictionary<string, List<string>> Attachments = new Dictionary<string, List<string>>();
+        /// <summary>The views of a list: XML attributes of their View elements (Name, DisplayName, Type, Url, DefaultView).</summary>
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Views = new Dictionary<string, List<Dictionary<string, string>>>();
 
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
@@ -90,6 +92,7 @@ namespace SharePoint.Tests
             string result;
             int status = 200;
             if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
@@ -133,6 +136,15 @@ namespace SharePoint.Tests
                 xml.Append(" />");
             }
             return xml.Append("</Users></" + method + ">").ToString();
+        }
+
+        /// <summary>The views of the list.</summary>
+        private string ViewCollection(string listName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> views;
+            if (!Views.TryGetValue(listName, out views)) { status = 500; return Fault("List does not exist."); }
+            return "<Views>" + string.Concat(views.Select(v => "<View" + string.Concat(v.Select(a => " " + a.Key + "=\"" + Esc(a.Value) + "\"")) + " />")) + "</Views>";
         }
 
         /// <summary>The URLs of the item's attachments.</summary>

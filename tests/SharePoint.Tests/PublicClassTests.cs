@@ -291,5 +291,34 @@ namespace SharePoint.Tests
                 Assert.Equal(sent, server.Requests.Count);
             }
         }
+
+        [Fact]
+        public void TheViewsViewListsTheViewsOfTheListItsWhereGivesByName()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Views["Tasks"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "{B1}" }, { "DisplayName", "Late" }, { "Type", "GRID" }, { "Url", "/sites/test/Lists/Tasks/Late.aspx" }, { "DefaultView", "FALSE" } },
+                    new Dictionary<string, string> { { "Name", "{A1}" }, { "DisplayName", "All Items" }, { "Type", "HTML" }, { "Url", "/sites/test/Lists/Tasks/AllItems.aspx" }, { "DefaultView", "TRUE" } } };
+                using (SharePointDataReader reader = Run(connection, "SELECT ID, Name, Type, IsDefault, List FROM Views WHERE List = 'Tasks'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("{A1}", reader["ID"]);
+                    Assert.Equal("All Items", reader["Name"]);
+                    Assert.Equal("HTML", reader["Type"]);
+                    Assert.Equal(true, reader["IsDefault"]);
+                    Assert.Equal("Tasks", reader["List"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("Late", reader["Name"]);
+                    Assert.Equal(false, reader["IsDefault"]);
+                    Assert.False(reader.Read());
+                }
+                LocalSharePointServer.Request request = server.Requests.Last();
+                Assert.Equal("/sites/test/_vti_bin/Views.asmx", request.Path);
+                Assert.Contains("<listName>Tasks</listName>", request.Body);
+                Assert.Contains("specify the List", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM Views")).Message);
+            }
+        }
     }
 }

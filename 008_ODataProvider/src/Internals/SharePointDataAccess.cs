@@ -398,12 +398,14 @@ namespace ODataProvider
 			new string[] { "Users", "USERS.RSD", "Group", "Role" },
 			new string[] { "Roles", "ROLES.RSD", "UserName", "GroupName" },
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
+			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
 		};
 
 		/// <summary>
-		/// The rows of a view its operation gives (ListUsers, ListRoles, ListAttachmentsActivity), run
-		/// with the connection's settings and the inputs the WHERE gives; each row carries the inputs,
-		/// as the WHERE names them. An attachment is named by the end of its URL.
+		/// The rows of a view its operation gives (ListUsers, ListRoles, ListAttachmentsActivity,
+		/// ListViews), run with the connection's settings and the inputs the WHERE gives; each row
+		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
+		/// a view's ID is its view id.
 		/// </summary>
 		private List<BuilderState> OperationRows(string[] view, SqlExpression criteria, QueryParameterCollection parameters)
 		{
@@ -416,14 +418,23 @@ namespace ODataProvider
 			CommandArguments args = new CommandArguments(input);
 			if (view[0] == "Users") new ListUsers().Execute(args);
 			else if (view[0] == "Roles") new ListRoles().Execute(args);
-			else if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
-			else new ListAttachmentsActivity().Execute(args);
+			else if (view[0] == "Attachments")
+			{
+				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
+				new ListAttachmentsActivity().Execute(args);
+			}
+			else
+			{
+				if (StringHelper.GD(input.Dk("List"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				new ListViews().Execute(args);
+			}
 			List<BuilderState> rows = new List<BuilderState>();
 			foreach (BuilderState row in args.GetRows())
 			{
 				for (int i = 2; i < view.Length; i++) if (input.Dk(view[i]) != null) row.AI(view[i], input.Dk(view[i]));
 				string url = row.Dk("Url");
 				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
+				if (view[0] == "Views") row.AI("ID", row.Dk("ViewID"));
 				rows.Add(row);
 			}
 			return rows;
