@@ -11,18 +11,22 @@ namespace SharePoint.Tests
     /// </summary>
     public class ListServiceTests
     {
-        private sealed class Lists : ListCallback
+        private sealed class Lists : IJsonBulkWriter
         {
             public readonly List<string[]> Rows = new List<string[]>();
             public readonly List<string[]> Fields = new List<string[]>();
-            public void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
+            public void WriteBulk(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
             {
                 Rows.Add(new[] { id, serverTemplate.ToString(), baseType.ToString(), title, description, created, modified, itemCount.ToString(), defaultViewUrl });
             }
-            public void xM(string type, string name, string displayName, bool required, string columnName) { Fields.Add(new[] { type, name, displayName, required.ToString(), columnName }); }
-            public void xM(string name, string displayName, string type, string description) { }
-            public void ID(string title, string url) { }
-            public void Iv(int code, string message) { }
+            public void WriteRowBulk(string type, string name, string displayName, bool required, string columnName) { Fields.Add(new[] { type, name, displayName, required.ToString(), columnName }); }
+            public void WriteBulkQuad(string name, string displayName, string type, string description) { }
+            public void WriteBulkPair(string title, string url) { }
+            public void WriteNumberedBulk(int code, string message) { }
+            public void WriteRowSet(string name, string type, string value, string prefix, string suffix) { }
+            public void WriteRowCounted(string name, string type, string value, string suffix, int count) { }
+            public void WriteBulkFlagged(byte[] data, string name, string type, string value, bool[] flags) { }
+            public void WriteBulkLabel(string label) { }
         }
 
         [Fact]

@@ -280,6 +280,10 @@ namespace ODataProvider
 
 		/// <summary>Deletes the list (DeleteList).</summary>
 		public void DeleteList(string list) { Run(() => this.client.SetSoapAction(list)); }
+		/// <summary>Lists the subsites of the site (Webs.asmx GetWebCollection); each reaches the owner.</summary>
+		public void W() { Run(() => this.client.GetSoapVersion()); }
+		/// <summary>Lists the site's list templates (GetListTemplates); each reaches the owner.</summary>
+		public void G() { Run(() => this.client.GetCurrentPath()); }
 
 		/// <summary>Deletes the column of the list (UpdateList with the field among its deleteFields).</summary>
 		public void DeleteListColumn(string list, string column)

@@ -513,24 +513,28 @@ namespace ODataProvider
 		}
 
 		/// <summary>Takes the lists and the fields of a list the list service reads.</summary>
-		private sealed class ListReader : ListCallback
+		private sealed class ListReader : IJsonBulkWriter
 		{
 			public readonly List<string[]> Lists = new List<string[]>();
 			public readonly List<string[]> Fields = new List<string[]>();
 
-			public void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
+			public void WriteBulk(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl)
 			{
 				Lists.Add(new[] { id, title, description, serverTemplate.ToString(), defaultViewUrl, itemCount.ToString(), created, modified });
 			}
 
-			public void xM(string type, string name, string displayName, bool required, string columnName)
+			public void WriteRowBulk(string type, string name, string displayName, bool required, string columnName)
 			{
 				Fields.Add(new[] { type, name, displayName, required ? "True" : "False" });
 			}
 
-			public void xM(string name, string displayName, string type, string description) { }
-			public void ID(string title, string url) { }
-			public void Iv(int code, string message) { }
+			public void WriteBulkQuad(string name, string displayName, string type, string description) { }
+			public void WriteBulkPair(string title, string url) { }
+			public void WriteNumberedBulk(int code, string message) { }
+			public void WriteRowSet(string name, string type, string value, string prefix, string suffix) { }
+			public void WriteRowCounted(string name, string type, string value, string suffix, int count) { }
+			public void WriteBulkFlagged(byte[] data, string name, string type, string value, bool[] flags) { }
+			public void WriteBulkLabel(string label) { }
 		}
 
 		/// <summary>Counts the items the list item client reads.</summary>

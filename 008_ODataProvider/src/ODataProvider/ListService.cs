@@ -3,9 +3,9 @@ using System;
 namespace ODataProvider {
     internal sealed class ListService: SharePointSoapClient {
         public ListService(object owner, object context): base(owner, context) {
-            bool notCallback = !(owner is ListCallback);
+            bool notCallback = !(owner is IJsonBulkWriter);
             if (!notCallback) {
-                this.callback = (ListCallback)owner;
+                this.callback = (IJsonBulkWriter)owner;
             }
             try {
                 this.ResetList();
@@ -388,27 +388,27 @@ namespace ODataProvider {
         }
         public void ForwardListField(string type, string name, string displayName, bool required, string columnName) {
             if(this.callback != null) {
-                this.callback.xM(type, name, displayName, required, columnName);
+                this.callback.WriteRowBulk(type, name, displayName, required, columnName);
             }
         }
         public void ForwardList(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl) {
             if(this.callback != null) {
-                this.callback.x(id, serverTemplate, baseType, title, description, created, modified, itemCount, defaultViewUrl);
+                this.callback.WriteBulk(id, serverTemplate, baseType, title, description, created, modified, itemCount, defaultViewUrl);
             }
         }
         public void ForwardListTemplate(string name, string displayName, string type, string description) {
             if(this.callback != null) {
-                this.callback.xM(name, displayName, type, description);
+                this.callback.WriteBulkQuad(name, displayName, type, description);
             }
         }
         public void ForwardWeb(string title, string url) {
             if(this.callback != null) {
-                this.callback.ID(title, url);
+                this.callback.WriteBulkPair(title, url);
             }
         }
         public override void OnStringValue(int code, string message) {
             if(this.callback != null) {
-                this.callback.Iv(code, message);
+                this.callback.WriteNumberedBulk(code, message);
             }
         }
         protected internal override string ResolveAttribute(IParameterSource parameter) {
@@ -688,7 +688,7 @@ namespace ODataProvider {
         private StringList libraryCreated = new StringList();
         private StringList libraryModified = new StringList();
         private StringList libraryItemCounts = new StringList();
-        private ListCallback callback = null;
+        private IJsonBulkWriter callback = null;
     }
     internal sealed class ListFieldInfo {
         public ListFieldInfo() {

@@ -58,16 +58,6 @@ namespace ODataProvider
 		void a(int code, string name, string value);
 	}
 
-	/// <summary>Receives what ListService reads: lists, their fields, templates, webs, status.</summary>
-	internal interface ListCallback
-	{
-		void xM(string type, string name, string displayName, bool required, string columnName);
-		void x(string id, int serverTemplate, int baseType, string title, string description, string created, string modified, int itemCount, string defaultViewUrl);
-		void xM(string name, string displayName, string type, string description);
-		void ID(string title, string url);
-		void Iv(int code, string message);
-	}
-
 	/// <summary>Two values of the calling context that a reset of a client keeps.</summary>
 	internal static class CallContext
 	{
