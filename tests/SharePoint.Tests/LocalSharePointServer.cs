@@ -38,6 +38,8 @@ namespace SharePoint.Tests
         public readonly Dictionary<string, List<string>> Attachments = new Dictionary<string, List<string>>();
         /// <summary>The views of a list: XML attributes of their View elements (Name, DisplayName, Type, Url, DefaultView).</summary>
         public readonly Dictionary<string, List<Dictionary<string, string>>> Views = new Dictionary<string, List<Dictionary<string, string>>>();
+        /// <summary>The subsites: their titles and URLs.</summary>
+        public readonly List<KeyValuePair<string, string>> Webs = new List<KeyValuePair<string, string>>();
 
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
@@ -92,6 +94,7 @@ namespace SharePoint.Tests
             string result;
             int status = 200;
             if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
             else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();

@@ -320,5 +320,24 @@ namespace SharePoint.Tests
                 Assert.Contains("specify the List", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM Views")).Message);
             }
         }
+
+        [Fact]
+        public void TheSubsitesViewListsTheWebsOfTheSite()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Webs.Add(new KeyValuePair<string, string>("Team", server.Url + "team"));
+                server.Webs.Add(new KeyValuePair<string, string>("Sales", server.Url + "sales"));
+                using (SharePointDataReader reader = Run(connection, "SELECT Title, Url FROM Subsites WHERE Title <> 'Team'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Sales", reader["Title"]);
+                    Assert.Equal(server.Url + "sales", reader["Url"]);
+                    Assert.False(reader.Read());
+                }
+                Assert.Equal("/sites/test/_vti_bin/Webs.asmx", server.Requests.Last().Path);
+            }
+        }
     }
 }

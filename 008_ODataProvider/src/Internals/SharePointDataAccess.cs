@@ -399,11 +399,12 @@ namespace ODataProvider
 			new string[] { "Roles", "ROLES.RSD", "UserName", "GroupName" },
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
 			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
+			new string[] { "Subsites", "SUBSITES.RSD" },
 		};
 
 		/// <summary>
 		/// The rows of a view its operation gives (ListUsers, ListRoles, ListAttachmentsActivity,
-		/// ListViews), run with the connection's settings and the inputs the WHERE gives; each row
+		/// ListViews, GetSubsite), run with the connection's settings and the inputs the WHERE gives; each row
 		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
 		/// a view's ID is its view id.
 		/// </summary>
@@ -418,6 +419,7 @@ namespace ODataProvider
 			CommandArguments args = new CommandArguments(input);
 			if (view[0] == "Users") new ListUsers().Execute(args);
 			else if (view[0] == "Roles") new ListRoles().Execute(args);
+			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "Attachments")
 			{
 				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
