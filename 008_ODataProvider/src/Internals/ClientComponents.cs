@@ -248,6 +248,25 @@ namespace ODataProvider
 		public void pf(string group) { Run(() => this.client.ApplyNamespacePrefix(group)); }
 		/// <summary>Adds the users to the role (AddUserCollectionToRole).</summary>
 		public void pm(string role) { Run(() => this.client.AddUsersToRole(role)); }
+		/// <summary>Clears the component's roles (to add or update); a role's values set at an index make the roles up to it.</summary>
+		public void h() { this.client.GetRequest().Clear(); }
+		private TransferSettings Role(int index)
+		{
+			while (this.client.GetRequest().Count <= index) this.client.GetRequest().Add(new TransferSettings());
+			return (TransferSettings)this.client.GetRequest().O(index);
+		}
+		/// <summary>The name, description, permission mask and new name of the role at the index.</summary>
+		public void c(int index, string name) { Role(index).SetThirdValue(name); }
+		public void h(int index, string description) { Role(index).SetFirstValue(description); }
+		public void P(int index, long permissions) { Role(index).SetByteCount(permissions); }
+		public void b(int index, string newName) { Role(index).SetFifthValue(newName); }
+		public string pg(int index) { return Role(index).GetThirdValue(); }
+		public string pD(int index) { return Role(index).GetFirstValue(); }
+		public long pa(int index) { return Role(index).GetByteCount(); }
+		/// <summary>Adds each of the roles (AddRoleDef).</summary>
+		public void j() { Run(() => this.client.GetParameterList()); }
+		/// <summary>Updates each of the roles (UpdateRoleDefInfo).</summary>
+		public void d() { Run(() => this.client.GetTransferredDataLimit()); }
 
 		public void pq(string url) { SetUrl(url); }
 		public void pu(int seconds) { SetTimeout(seconds); }
