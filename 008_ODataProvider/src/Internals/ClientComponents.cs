@@ -267,6 +267,29 @@ namespace ODataProvider
 		public void j() { Run(() => this.client.GetParameterList()); }
 		/// <summary>Updates each of the roles (UpdateRoleDefInfo).</summary>
 		public void d() { Run(() => this.client.GetTransferredDataLimit()); }
+		/// <summary>Adds a group to the component's groups (to add or update); its values set at an index make the groups up to it.</summary>
+		public void Y() { this.client.GetGroupList().Add(new RequestState()); }
+		private RequestState Group(int index)
+		{
+			while (this.client.GetGroupList().Count <= index) this.client.GetGroupList().Add(new RequestState());
+			return (RequestState)this.client.GetGroupList().O(index);
+		}
+		/// <summary>The name, new name, description, owner login, default login and owner type (0 user, 1 group) of the group at the index.</summary>
+		public void i(int index, string name) { Group(index).WriteThirdText(name); }
+		public void e(int index, string newName) { Group(index).WriteFifthText(newName); }
+		public void s(int index, string description) { Group(index).WriteSecondText(description); }
+		public void O(int index, string ownerLogin) { Group(index).WriteFourthText(ownerLogin); }
+		public void r(int index, string defaultLogin) { Group(index).WriteFirstText(defaultLogin); }
+		public void u(int index, int ownerType) { Group(index).WriteIndex(ownerType); }
+		public string r(int index) { return Group(index).ReadThirdText(); }
+		public string m(int index) { return Group(index).ReadSecondText(); }
+		public string c(int index) { return Group(index).ReadFourthText(); }
+		public string l(int index) { return Group(index).ReadFirstText(); }
+		public int i(int index) { return Group(index).ReadIndex(); }
+		/// <summary>Adds each of the groups (AddGroup).</summary>
+		public void r() { Run(() => this.client.AddGroups()); }
+		/// <summary>Updates each of the groups (UpdateGroupInfo).</summary>
+		public void l() { Run(() => this.client.UpdateGroups()); }
 
 		public void pq(string url) { SetUrl(url); }
 		public void pu(int seconds) { SetTimeout(seconds); }
