@@ -326,6 +326,10 @@ namespace ODataProvider
 		public void W() { Run(() => this.client.GetSoapVersion()); }
 		/// <summary>Lists the site's list templates (GetListTemplates); each reaches the owner.</summary>
 		public void G() { Run(() => this.client.GetCurrentPath()); }
+		/// <summary>Adds the list with its description and template (AddList).</summary>
+		public void u(string list, string description, long templateId) { Run(() => this.client.CreateList(list, description, (int)templateId)); }
+		/// <summary>Sets one property of the list (UpdateList with its listProperties).</summary>
+		public void m(string list, string property, string value) { Run(() => this.client.UpdateListProperties(list, property, value)); }
 
 		/// <summary>Deletes the column of the list (UpdateList with the field among its deleteFields).</summary>
 		public void DeleteListColumn(string list, string column)
