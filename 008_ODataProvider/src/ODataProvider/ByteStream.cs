@@ -64,6 +64,9 @@ namespace ODataProvider
 		}
 
 		/// <summary>Closes the stream.</summary>
+		/// <summary>Writes out what is buffered.</summary>
+		public virtual void ML() { this.stream.Flush(); }
+
 		public void ME() { this.Close(); }
 
 		/// <summary>Closes the stream.</summary>

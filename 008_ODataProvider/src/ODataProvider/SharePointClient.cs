@@ -19,7 +19,7 @@ namespace ODataProvider
 		private int rpcStatusCode;
 		private long resumeOffset;
 		public bool suppressCallbacks;
-		private ITransferListener listener = null;
+		private IJsonFieldWriter listener = null;
 		private ByteBuffer libraryName = new ByteBuffer();
 		private ByteBuffer rawEntry = new ByteBuffer();
 		private ByteBuffer subfolder = new ByteBuffer();
@@ -59,9 +59,9 @@ namespace ODataProvider
 		public SharePointClient(object owner, object container)
 			: base(owner, container)
 		{
-			if (owner is ITransferListener)
+			if (owner is IJsonFieldWriter)
 			{
-				this.listener = (ITransferListener)owner;
+				this.listener = (IJsonFieldWriter)owner;
 			}
 
 			try
@@ -1711,7 +1711,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null)
 			{
-				this.listener.IA(index, value);
+				this.listener.WriteOpen(index, value);
 			}
 		}
 
@@ -1719,7 +1719,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null)
 			{
-				this.listener.IC(index, value);
+				this.listener.WriteClose(index, value);
 			}
 		}
 
@@ -1731,7 +1731,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null && !suppressCallbacks)
 			{
-				this.listener.MI(index);
+				this.listener.SetIndent(index);
 			}
 		}
 
@@ -1739,7 +1739,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null)
 			{
-				this.listener.II(index, value);
+				this.listener.WriteNamed(index, value);
 			}
 		}
 
@@ -1747,7 +1747,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null && !suppressCallbacks)
 			{
-				this.listener.MH(index);
+				this.listener.WriteLevel(index);
 			}
 		}
 
@@ -1760,7 +1760,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null && !suppressCallbacks)
 			{
-				this.listener.xt(index, position, percent, data);
+				this.listener.WriteSized(index, position, percent, data);
 			}
 		}
 
@@ -1768,7 +1768,7 @@ namespace ODataProvider
 		{
 			if (this.listener != null)
 			{
-				this.listener.S(comments, createdBy, created, size, url, version);
+				this.listener.WriteQuery(comments, createdBy, created, size, url, version);
 			}
 		}
 
