@@ -286,6 +286,12 @@ namespace ODataProvider
 		public string c(int index) { return Group(index).ReadFourthText(); }
 		public string l(int index) { return Group(index).ReadFirstText(); }
 		public int i(int index) { return Group(index).ReadIndex(); }
+		/// <summary>Lists the groups of the site (GetGroupCollectionFromSite); each reaches the owner and stands in the component's groups.</summary>
+		public void G() { Run(() => this.client.GetResponseLength()); }
+		/// <summary>Lists the groups of the user (GetGroupCollectionFromUser).</summary>
+		public void pi(string loginName) { Run(() => this.client.LoadUserGroups(loginName)); }
+		/// <summary>The number of the component's groups.</summary>
+		public int N() { return this.client.GetGroupList().a(); }
 		/// <summary>Adds each of the groups (AddGroup).</summary>
 		public void r() { Run(() => this.client.AddGroups()); }
 		/// <summary>Updates each of the groups (UpdateGroupInfo).</summary>
@@ -324,6 +330,10 @@ namespace ODataProvider
 		public void DeleteList(string list) { Run(() => this.client.SetSoapAction(list)); }
 		/// <summary>Lists the subsites of the site (Webs.asmx GetWebCollection); each reaches the owner.</summary>
 		public void W() { Run(() => this.client.GetSoapVersion()); }
+		/// <summary>Lists the lists of the site (GetListCollection); each reaches the owner.</summary>
+		public void u() { Run(() => this.client.SendMessage()); }
+		/// <summary>The value at an XPath of the response (an attribute after '@'), read while a list is reported.</summary>
+		public string GV(string xpath) { return this.client.ExtractSoapValue(xpath); }
 		/// <summary>Lists the site's list templates (GetListTemplates); each reaches the owner.</summary>
 		public void G() { Run(() => this.client.GetCurrentPath()); }
 		/// <summary>Adds the list with its description and template (AddList).</summary>
@@ -427,6 +437,9 @@ namespace ODataProvider
 	internal sealed class IOptionWriterJs : ClientComponent<PermissionsClient>
 	{
 		public IOptionWriterJs(object owner) : base(new PermissionsClient(owner, owner)) { }
+
+		/// <summary>Lists the permissions of the web or list (GetPermissionCollection); each reaches the owner.</summary>
+		public void r(string objectName, string objectType) { Run(() => this.client.GetPermissionCollection(objectName, objectType)); }
 
 		public void Z(string url) { SetUrl(url); }
 		public void a(int seconds) { SetTimeout(seconds); }

@@ -8,7 +8,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>Receives the permissions PermissionsClient reads, and its status lines.</summary>
-	internal interface PermissionCallbackTarget
+	internal interface IPermissionCallback
 	{
 		void xk(string memberId, int mask, bool memberIsUser, bool memberGlobal, string login);
 		void IQ(int code, string text);

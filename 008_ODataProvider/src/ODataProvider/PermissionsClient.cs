@@ -6,12 +6,12 @@ namespace ODataProvider
 {
 	internal sealed class PermissionsClient : SharePointSoapClient
 	{
-		private PermissionCallbackTarget callbackTarget = null;
+		private IPermissionCallback callbackTarget = null;
 		public PermissionsClient(object owner, object context) : base(owner, context)
 		{
-			if (owner is PermissionCallbackTarget)
+			if (owner is IPermissionCallback)
 			{
-				callbackTarget = (PermissionCallbackTarget) owner;
+				callbackTarget = (IPermissionCallback) owner;
 			}
 			try
 			{
