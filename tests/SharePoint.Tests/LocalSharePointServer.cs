@@ -94,6 +94,7 @@ namespace SharePoint.Tests
             string result;
             int status = 200;
             if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetGroupCollectionFrom")) result = GroupCollection(method, Between(body, "<userLoginName>", "</userLoginName>"));
             else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
             else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
@@ -139,6 +140,20 @@ namespace SharePoint.Tests
                 xml.Append(" />");
             }
             return xml.Append("</Users></" + method + ">").ToString();
+        }
+
+        /// <summary>The groups of the site (GetGroupCollectionFromSite) or those the user is in (GetGroupCollectionFromUser), each with its place as ID.</summary>
+        private string GroupCollection(string method, string loginName)
+        {
+            StringBuilder xml = new StringBuilder("<" + method + " xmlns=\"http://schemas.microsoft.com/sharepoint/soap/directory/\"><Groups>");
+            int id = 0;
+            foreach (KeyValuePair<string, List<Dictionary<string, string>>> group in Groups)
+            {
+                id++;
+                if (method == "GetGroupCollectionFromUser" && !group.Value.Any(u => u["LoginName"] == loginName)) continue;
+                xml.Append("<Group ID=\"" + id + "\" Name=\"" + Esc(group.Key) + "\" Description=\"The " + Esc(group.Key) + " group\" OwnerID=\"1\" OwnerIsUser=\"True\" />");
+            }
+            return xml.Append("</Groups></" + method + ">").ToString();
         }
 
         /// <summary>The views of the list.</summary>

@@ -267,6 +267,35 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void TheGroupsViewListsTheGroupsOfTheSiteOrOfTheUserItsWhereGives()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Groups["Members"] = new List<Dictionary<string, string>> { new Dictionary<string, string> { { "Name", "Ann" }, { "LoginName", "i:0#.w|corp\\ann" } } };
+                server.Groups["Owners"] = new List<Dictionary<string, string>> { new Dictionary<string, string> { { "Name", "Carl" }, { "LoginName", "i:0#.w|corp\\carl" } } };
+                using (SharePointDataReader reader = Run(connection, "SELECT Name, Description FROM Groups ORDER BY Name DESC"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Owners", reader["Name"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("Members", reader["Name"]);
+                    Assert.Equal("The Members group", reader["Description"]);
+                    Assert.False(reader.Read());
+                }
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/directory/GetGroupCollectionFromSite", server.Requests.Last().SoapAction.Trim('"'));
+                using (SharePointDataReader reader = Run(connection, "SELECT Name FROM Groups WHERE UserName = 'i:0#.w|corp\\carl'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Owners", reader["Name"]);
+                    Assert.False(reader.Read());
+                }
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/directory/GetGroupCollectionFromUser", server.Requests.Last().SoapAction.Trim('"'));
+                Assert.Contains("<userLoginName>i:0#.w|corp\\carl</userLoginName>", server.Requests.Last().Body);
+            }
+        }
+
+        [Fact]
         public void TheAttachmentsViewListsTheAttachmentsOfTheItemItsWhereGives()
         {
             using (LocalSharePointServer server = TasksServer())
