@@ -34,6 +34,8 @@ namespace SharePoint.Tests
         public readonly string Url;
         /// <summary>The site's groups and their users: XML attributes of their User elements (ID, Name, LoginName, Email, ...).</summary>
         public readonly Dictionary<string, List<Dictionary<string, string>>> Groups = new Dictionary<string, List<Dictionary<string, string>>>();
+        /// <summary>The permissions of each list (by its name) or of the web (""), each as the attributes of a Permission.</summary>
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Permissions = new Dictionary<string, List<Dictionary<string, string>>>();
         /// <summary>The attachment file names of a list item, under "list/itemid".</summary>
         public readonly Dictionary<string, List<string>> Attachments = new Dictionary<string, List<string>>();
         /// <summary>The views of a list: XML attributes of their View elements (Name, DisplayName, Type, Url, DefaultView).</summary>
@@ -95,6 +97,7 @@ namespace SharePoint.Tests
             int status = 200;
             if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetGroupCollectionFrom")) result = GroupCollection(method, Between(body, "<userLoginName>", "</userLoginName>"));
+            else if (request.Path.EndsWith("/_vti_bin/permissions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetPermissionCollection") result = PermissionCollection(Between(body, "<objectName>", "</objectName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
             else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
@@ -154,6 +157,22 @@ namespace SharePoint.Tests
                 xml.Append("<Group ID=\"" + id + "\" Name=\"" + Esc(group.Key) + "\" Description=\"The " + Esc(group.Key) + " group\" OwnerID=\"1\" OwnerIsUser=\"True\" />");
             }
             return xml.Append("</Groups></" + method + ">").ToString();
+        }
+
+        /// <summary>The permissions of the list or web (GetPermissionCollection).</summary>
+        private string PermissionCollection(string objectName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> permissions;
+            if (!Permissions.TryGetValue(objectName, out permissions)) { status = 500; return Fault("List does not exist."); }
+            StringBuilder xml = new StringBuilder("<GetPermissionCollection xmlns=\"http://schemas.microsoft.com/sharepoint/soap/directory/\"><Permissions>");
+            foreach (Dictionary<string, string> permission in permissions)
+            {
+                xml.Append("<Permission");
+                foreach (KeyValuePair<string, string> attribute in permission) xml.Append(" " + attribute.Key + "=\"" + Esc(attribute.Value) + "\"");
+                xml.Append(" />");
+            }
+            return xml.Append("</Permissions></GetPermissionCollection>").ToString();
         }
 
         /// <summary>The views of the list.</summary>

@@ -296,6 +296,32 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void ThePermissionsViewListsThePermissionsOfTheListItsWhereGives()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Permissions["Tasks"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "MemberID", "3" }, { "Mask", "138612833" }, { "MemberIsUser", "False" }, { "MemberGlobal", "True" }, { "GroupName", "Members" } },
+                    new Dictionary<string, string> { { "MemberID", "7" }, { "Mask", "-1" }, { "MemberIsUser", "True" }, { "MemberGlobal", "False" }, { "UserLogin", "i:0#.w|corp\\ann" } } };
+                using (SharePointDataReader reader = Run(connection, "SELECT MemberID, Mask, MemberIsUser, RoleName FROM Permissions WHERE ObjectName = 'Tasks' AND ObjectType = 'List' ORDER BY MemberID"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("3", reader["MemberID"]);
+                    Assert.Equal(138612833L, Convert.ToInt64(reader["Mask"]));
+                    Assert.Equal(false, reader["MemberIsUser"]);
+                    Assert.Equal("Members", reader["RoleName"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal(true, reader["MemberIsUser"]);
+                    Assert.Equal("i:0#.w|corp\\ann", reader["RoleName"]);
+                    Assert.False(reader.Read());
+                }
+                Assert.Contains("<objectType>List</objectType>", server.Requests.Last().Body);
+                Assert.Contains("must be one of web/list", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT MemberID FROM Permissions WHERE ObjectName = 'Tasks' AND ObjectType = 'Folder'")).Message);
+            }
+        }
+
+        [Fact]
         public void TheAttachmentsViewListsTheAttachmentsOfTheItemItsWhereGives()
         {
             using (LocalSharePointServer server = TasksServer())

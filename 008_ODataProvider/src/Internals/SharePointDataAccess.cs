@@ -398,13 +398,14 @@ namespace ODataProvider
 			new string[] { "Users", "USERS.RSD", "Group", "Role" },
 			new string[] { "Roles", "ROLES.RSD", "UserName", "GroupName" },
 			new string[] { "Groups", "GROUPS.RSD", "UserName" },
+			new string[] { "Permissions", "PERMISSIONS.RSD", "ObjectName", "ObjectType", "ItemID" },
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
 			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
 			new string[] { "Subsites", "SUBSITES.RSD" },
 		};
 
 		/// <summary>
-		/// The rows of a view its operation gives (ListUsers, ListRoles, ListGroupsActivity, ListAttachmentsActivity,
+		/// The rows of a view its operation gives (ListUsers, ListRoles, ListGroupsActivity, ObjectPermissionsActivity, ListAttachmentsActivity,
 		/// ListViews, GetSubsite), run with the connection's settings and the inputs the WHERE gives; each row
 		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
 		/// a view's ID is its view id.
@@ -421,6 +422,12 @@ namespace ODataProvider
 			if (view[0] == "Users") new ListUsers().Execute(args);
 			else if (view[0] == "Roles") new ListRoles().Execute(args);
 			else if (view[0] == "Groups") new ListGroupsActivity().Execute(args);
+			else if (view[0] == "Permissions")
+			{
+				// With an ItemID the script lists the item's members (sharepointadoListMembers), which is not in the first commit.
+				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
+				new ObjectPermissionsActivity().Execute(args);
+			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "Attachments")
 			{
