@@ -20,7 +20,7 @@ Partial Friend Module EventHandler
             {"DataServer", DPFW.DataServer}, {"DataServerName", PresProps.Name},
             {"DataConnections", PresProps.DataConnections}, {"Shape", SelectedShape()}}
         For Each Input As KeyValuePair(Of String, Object) In Inputs
-            Dim P As PropertyInfo = Dialog.GetType.GetProperty(Input.Key, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
+            Dim P As PropertyInfo = OwnProperties(Dialog.GetType).Find(Function(p1) p1.Name = Input.Key)
             If Not P Is Nothing AndAlso P.CanWrite Then P.SetValue(Dialog, Input.Value, Nothing)
         Next
         CopyProperties(Settings, Dialog)

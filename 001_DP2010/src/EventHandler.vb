@@ -18,13 +18,27 @@ Partial Friend Module EventHandler
     ''' The selected shape, or Nothing after telling the user to select one.
     ''' </summary>
     ''' <summary>
+    ''' The properties an object declares itself, and for a dialog also those of the dialog bases it
+    ''' derives from (ShapeFile), but never the Form's own.
+    ''' </summary>
+    Private Function OwnProperties(ByVal T As Type) As List(Of PropertyInfo)
+        Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
+        Dim Properties As New List(Of PropertyInfo)(T.GetProperties(Flags))
+        Do While GetType(Form).IsAssignableFrom(T.BaseType) AndAlso T.BaseType IsNot GetType(Form)
+            T = T.BaseType
+            Properties.AddRange(T.GetProperties(Flags))
+        Loop
+        Return Properties
+    End Function
+
+    ''' <summary>
     ''' Copies each property that Source and Target both declare, by name. A value one side refuses
     ''' is skipped.
     ''' </summary>
     Private Sub CopyProperties(ByVal Source As Object, ByVal Target As Object)
-        Const Flags As BindingFlags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly
-        For Each TargetProperty As PropertyInfo In Target.GetType.GetProperties(Flags)
-            Dim SourceProperty As PropertyInfo = Source.GetType.GetProperty(TargetProperty.Name, Flags Or BindingFlags.IgnoreCase)
+        Dim SourceProperties As List(Of PropertyInfo) = OwnProperties(Source.GetType)
+        For Each TargetProperty As PropertyInfo In OwnProperties(Target.GetType)
+            Dim SourceProperty As PropertyInfo = SourceProperties.Find(Function(p) String.Equals(p.Name, TargetProperty.Name, StringComparison.OrdinalIgnoreCase))
             If SourceProperty Is Nothing OrElse Not SourceProperty.CanRead OrElse Not TargetProperty.CanWrite Then Continue For
             If SourceProperty.GetIndexParameters.Length > 0 OrElse TargetProperty.GetIndexParameters.Length > 0 Then Continue For
             Try

@@ -1,5 +1,5 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
-Partial Class ShapeVideo
+Partial Class ShapeFile
     Inherits System.Windows.Forms.Form
 
     'Form overrides dispose to clean up the component list.
@@ -22,7 +22,7 @@ Partial Class ShapeVideo
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ShapeVideo))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ShapeFile))
         Me.LabelConnection = New System.Windows.Forms.Label()
         Me.ComboBoxConnections = New System.Windows.Forms.ComboBox()
         Me.LabelColumn = New System.Windows.Forms.Label()
@@ -246,7 +246,7 @@ Partial Class ShapeVideo
         Me.Cancel_Button.Name = "Cancel_Button"
         Me.Cancel_Button.TabIndex = 1
         '
-        'ShapeVideo
+        'ShapeFile
         '
         Me.AcceptButton = Me.OK_Button
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
@@ -267,10 +267,10 @@ Partial Class ShapeVideo
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        Me.Name = "ShapeVideo"
+        Me.Name = "ShapeFile"
         Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "Video"
+        Me.Text = "File"
         CType(Me.NumericUpDownRowNumber, System.ComponentModel.ISupportInitialize).EndInit()
         Me.GroupBoxColumnContains.ResumeLayout(False)
         Me.GroupBoxColumnContains.PerformLayout()
