@@ -6,10 +6,9 @@ namespace FacebookConnector
 {
 	internal partial class ConnectionPropertySet : IEnumerator
 	{
-		private int position;
 		private int nextPosition;
-		private readonly string[] values;
-		private bool includeAll;
+		private string[] values => items;
+		private bool includeAll => finished;
 		object IEnumerator.Current
 		{
 			get
