@@ -31,7 +31,7 @@ namespace FacebookConnector
         public abstract SchemaInfo[] GetSchemas(String catalog);
         public abstract TableInfo[] GetTables(String catalog, String schema, String tableName);
         public abstract TableInfo[] GetViews(String catalog, String schema, String viewName);
-        public abstract ColumnInfo[] GetColumns(String catalog, String schema, String tableName);
+        public abstract EvdeFen.Sql.ColumnInfo[] GetColumns(String catalog, String schema, String tableName);
         public abstract IndexInfo[] GetIndexes(String catalog, String schema, String tableName);
         public abstract SpInfo[] GetProcedures(String catalog, String schema, String procedureName);
         public abstract SpParameterInfo[] GetProcedureParameters(String catalog, String schema, String procedureName);
@@ -1145,8 +1145,8 @@ namespace FacebookConnector
         SchemaKind kind = Kind;
         return kind;
     }
-    public ColumnInfo GetColumn() {
-        ColumnInfo column = Column;
+    public EvdeFen.Sql.ColumnInfo GetColumn() {
+        EvdeFen.Sql.ColumnInfo column = Column;
         return column;
     }
     public ResultList<string> GetNames() {
@@ -1159,7 +1159,7 @@ namespace FacebookConnector
     public void SetKind( SchemaKind kind ) {
         Kind = kind;
     }
-    public void SetColumn( ColumnInfo column ) {
+    public void SetColumn( EvdeFen.Sql.ColumnInfo column ) {
         Column = column;
     }
     public void SetNames( ResultList<string> names ) {
@@ -1170,7 +1170,7 @@ namespace FacebookConnector
         public String TableName = "";
         public SchemaKind Kind =
             SchemaKind.IR;
-        public ColumnInfo Column = null;
+        public EvdeFen.Sql.ColumnInfo Column = null;
         public ResultList<string> Names = null;
         
     }

@@ -1,11 +1,11 @@
 namespace FacebookConnector
 {
     /// <summary>
-    /// GetName identifies the operation. Execute runs it against a context.
+    /// GetDescription describes the operation. Execute runs it against a context.
     /// </summary>
     internal interface IOperation
     {
-        string GetName();
+        string GetDescription();
         void Execute(ActionContext context);
     }
 }

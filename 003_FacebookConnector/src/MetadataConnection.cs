@@ -11,7 +11,7 @@ namespace FacebookConnector {
   /// </summary>
   class MetadataConnection : QueryExecutorBase {
     /// <summary>
-    /// Filled lazily by InitExcludedColumns; these row fields become ColumnInfo arguments, so they
+    /// Filled lazily by InitExcludedColumns; these row fields become EvdeFen.Sql.ColumnInfo arguments, so they
     /// are kept out of the extra property list.
     /// </summary>
     private static string[] s_excludedColumns;
@@ -255,8 +255,8 @@ namespace FacebookConnector {
     /// Columns come from sys_tablecolumns.rsd, or from InnerDataAccess when that script is absent;
     /// generation with GenerateSchemaFiles=OnUse runs as a side effect.
     /// </summary>
-    public override ColumnInfo[] GetColumns(string Catalog, string Schema, string Table) {
-      ColumnInfo[] columns = GetColumnsNative(Catalog, Schema, Table);
+    public override EvdeFen.Sql.ColumnInfo[] GetColumns(string Catalog, string Schema, string Table) {
+      EvdeFen.Sql.ColumnInfo[] columns = GetColumnsNative(Catalog, Schema, Table);
       if(null == columns && InnerDataAccess != null) {
         columns = InnerDataAccess.GetColumns(Catalog, Schema, Table);
       }
@@ -278,7 +278,7 @@ namespace FacebookConnector {
 
               // Throws NullReferenceException when columns is null, which happens when neither the
               // script nor inner access provided any.
-              foreach (ColumnInfo column in columns) {
+              foreach (EvdeFen.Sql.ColumnInfo column in columns) {
                 if (!Strings.xh(currentTable, column.GetTableName()) || !Strings.xh(currentSchema, column.GetSchemaName()) || !Strings.xh(currentCatalog, column.GetCatalogName())) {
                   GenerateSchemaFile(column.GetCatalogName(), column.GetSchemaName(), column.GetTableName());
                   currentCatalog = column.GetCatalogName();
@@ -302,7 +302,7 @@ namespace FacebookConnector {
       }
       
       // Callers never get null, only an empty array.
-      return new ColumnInfo[0];
+      return new EvdeFen.Sql.ColumnInfo[0];
     }
 
     /// <summary>
@@ -694,12 +694,12 @@ namespace FacebookConnector {
     }
 
     /// <summary>
-    /// Turns metadata rows into ColumnInfo with visible columns first. Hidden ones are appended
+    /// Turns metadata rows into EvdeFen.Sql.ColumnInfo with visible columns first. Hidden ones are appended
     /// afterwards, renumbered to follow them, and dropped entirely when includeHidden is false.
     /// </summary>
-    internal ColumnInfo[] BuildColumns(string Table, ResultList<IParameterBag> rows, bool includeHidden) {
-      ResultList<ColumnInfo> columns = new ResultList<ColumnInfo>();
-      ResultList<ColumnInfo> hiddenColumns = new ResultList<ColumnInfo>();
+    internal EvdeFen.Sql.ColumnInfo[] BuildColumns(string Table, ResultList<IParameterBag> rows, bool includeHidden) {
+      ResultList<EvdeFen.Sql.ColumnInfo> columns = new ResultList<EvdeFen.Sql.ColumnInfo>();
+      ResultList<EvdeFen.Sql.ColumnInfo> hiddenColumns = new ResultList<EvdeFen.Sql.ColumnInfo>();
       int ordinal = 0;
       bool multipleSchemas = Connection.sl(DbOptions.SupportsMultipleSchemas);
       bool multipleCatalogs = Connection.sl(DbOptions.SupportsMultipleCatalogs);
@@ -803,7 +803,7 @@ namespace FacebookConnector {
           }
         }
         // Reassigning the parameter makes later rows without TableName reuse this table; the
-        // ColumnInfo below uses Table, not tableName.
+        // EvdeFen.Sql.ColumnInfo below uses Table, not tableName.
         if(row.wf("TableName") != null) {
           Table = row.wf("TableName");
         }
@@ -826,36 +826,36 @@ namespace FacebookConnector {
         InitExcludedColumns();
         ResultList<string> properties = GetMetadataNameValueList(row, s_excludedColumns);
 
-        ColumnInfo column;
+        EvdeFen.Sql.ColumnInfo column;
         if (isHidden) {
-          column = new ColumnInfo(0, catalogName, schemaName, Table, columnName, typeCode, nativeType, columnSize, columnPrecision, columnScale, isDbGenerated, isOwnedByDb, isHidden, isNullable, isReadOnly, isKey, isAutoIncrement, description, reference, properties);
+          column = new EvdeFen.Sql.ColumnInfo(0, catalogName, schemaName, Table, columnName, typeCode, nativeType, columnSize, columnPrecision, columnScale, isDbGenerated, isOwnedByDb, isHidden, isNullable, isReadOnly, isKey, isAutoIncrement, description, reference, properties);
           hiddenColumns.Add(column);
         }
         else {
-          column = new ColumnInfo(columnOrdinal++, catalogName, schemaName, Table, columnName, typeCode, nativeType, columnSize, columnPrecision, columnScale, isDbGenerated, isOwnedByDb, isHidden, isNullable, isReadOnly, isKey, isAutoIncrement, description, reference, properties);
+          column = new EvdeFen.Sql.ColumnInfo(columnOrdinal++, catalogName, schemaName, Table, columnName, typeCode, nativeType, columnSize, columnPrecision, columnScale, isDbGenerated, isOwnedByDb, isHidden, isNullable, isReadOnly, isKey, isAutoIncrement, description, reference, properties);
           columns.Add(column);
         }
       }
 
       // re-append the hidden columns
-      using (RecordEnumerator<ColumnInfo> enumerator = hiddenColumns.P()) {
+      using (RecordEnumerator<EvdeFen.Sql.ColumnInfo> enumerator = hiddenColumns.P()) {
         while (enumerator.MoveNext()) {
-          ColumnInfo hidden = enumerator.Current;
+          EvdeFen.Sql.ColumnInfo hidden = enumerator.Current;
           // With 3 visible columns, hidden columns become ordinals 3,4,... CreateFrom passes no
           // properties argument.
-          ColumnInfo copy = ColumnInfo.CreateFrom(hidden, ordinal++, hidden.GetCatalogName(), hidden.GetSchemaName(), hidden.GetTableName(), hidden.GetTableAlias(), hidden.GetColumnName(),hidden.GetColumnAlias(),hidden.GetDataType(),hidden.GetBinaryDataType(),hidden.GetColumnSize(),hidden.GetPrecision(), hidden.GetScale(), hidden.GetIsDbGenerated(), hidden.GetIsOwnedByDB(), hidden.GetIsHidden(), hidden.GetIsNullable(), hidden.GetIsReadonly(), hidden.GetIsKey(),hidden.GetIsAutoIncrement(), hidden.GetDescription(), hidden.GetReference());
+          EvdeFen.Sql.ColumnInfo copy = EvdeFen.Sql.ColumnInfo.CreateFrom(hidden, ordinal++, hidden.GetCatalogName(), hidden.GetSchemaName(), hidden.GetTableName(), hidden.GetTableAlias(), hidden.GetColumnName(),hidden.GetColumnAlias(),hidden.GetDataType(),hidden.GetBinaryDataType(),hidden.GetColumnSize(),hidden.GetPrecision(), hidden.GetScale(), hidden.GetIsDbGenerated(), hidden.GetIsOwnedByDB(), hidden.GetIsHidden(), hidden.GetIsNullable(), hidden.GetIsReadonly(), hidden.GetIsKey(),hidden.GetIsAutoIncrement(), hidden.GetDescription(), hidden.GetReference());
           columns.Add(copy);
         }
       }
 
-      return (ColumnInfo[])columns.x(typeof(ColumnInfo));
+      return (EvdeFen.Sql.ColumnInfo[])columns.x(typeof(EvdeFen.Sql.ColumnInfo));
     }
 
     /// <summary>
     /// Returns null only when sys_tablecolumns.rsd is absent, which lets GetColumns fall back to
     /// inner access.
     /// </summary>
-    private ColumnInfo[] GetColumnsNative(string Catalog, string Schema, string Table) {
+    private EvdeFen.Sql.ColumnInfo[] GetColumnsNative(string Catalog, string Schema, string Table) {
       ResultList<IParameterBag> rows = new ResultList<IParameterBag>();
       
       string scriptName = "sys_tablecolumns.rsd";

@@ -177,10 +177,10 @@ namespace FacebookConnector {
 			}
 		}
 
-		public override ColumnInfo[] GetColumns(string c, string e, string o) {
+		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string c, string e, string o) {
 			Authenticate(AuthLevel.Metadata);
 			try {
-				return InnerDataAccess != null ? InnerDataAccess.GetColumns(c, e, o) : new ColumnInfo[0];
+				return InnerDataAccess != null ? InnerDataAccess.GetColumns(c, e, o) : new EvdeFen.Sql.ColumnInfo[0];
 			}
 			catch (AuthExpiredException) {
 				if (this.GetInitiateOAuthMode() != 0) {

@@ -164,7 +164,7 @@ namespace FacebookConnector
 		{
 			SqlStatement statement = Query.GetStatement();
 			SqlTable table = statement.GetTable();
-			ColumnInfo[] columnInfos = DataTypeConverter.d(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
+			EvdeFen.Sql.ColumnInfo[] columnInfos = DataTypeConverter.d(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
 			Columns = new ColumnMetadata(columnInfos);
 		}
 

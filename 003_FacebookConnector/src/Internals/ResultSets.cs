@@ -15,7 +15,7 @@ namespace FacebookConnector
 		public virtual bool Next() { return false; }
 		public virtual bool Absolute(int row) { return false; }
 		public virtual void Close() { }
-		public virtual ColumnInfo[] GetMetadata() { return new ColumnInfo[0]; }
+		public virtual EvdeFen.Sql.ColumnInfo[] GetMetadata() { return new EvdeFen.Sql.ColumnInfo[0]; }
 		public virtual object GetValue(int colIndex) { throw new IndexOutOfRangeException(); }
 		public virtual object GetValue(int colIndex, int dataType) { throw new IndexOutOfRangeException(); }
 		public virtual int GetColumnCount() { return GetMetadata().Length; }
@@ -54,7 +54,7 @@ namespace FacebookConnector
 		private readonly SqlStatement select;
 		private ResultList<IParameterBag> rows;
 		private ResultSource source;
-		private ColumnInfo[] columns = new ColumnInfo[0];
+		private EvdeFen.Sql.ColumnInfo[] columns = new EvdeFen.Sql.ColumnInfo[0];
 		private int index = -1;
 		private int flags;
 		private bool fullColumnNames;
@@ -95,16 +95,16 @@ namespace FacebookConnector
 		/// <summary>Takes the columns from the select statement.</summary>
 		public void H()
 		{
-			List<ColumnInfo> list = new List<ColumnInfo>();
+			List<EvdeFen.Sql.ColumnInfo> list = new List<EvdeFen.Sql.ColumnInfo>();
 			if (select != null && select.GetColumns() != null)
 			{
 				foreach (SqlColumn column in select.GetColumns())
 				{
 					SqlColumnMeta meta = column.GetMetadata();
-					ColumnInfo info = meta == null ? null : meta.GetInfo();
+					EvdeFen.Sql.ColumnInfo info = meta == null ? null : meta.GetInfo();
 					if (info == null)
 					{
-						info = new ColumnInfo(column.GetColumnName(), ColumnInfo.DATA_TYPE_VARCHAR, 2000);
+						info = new EvdeFen.Sql.ColumnInfo(column.GetColumnName(), EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000);
 					}
 					if (column.HasAlias())
 					{
@@ -116,9 +116,9 @@ namespace FacebookConnector
 			columns = list.ToArray();
 		}
 
-		private static ColumnInfo Aliased(ColumnInfo info, string alias)
+		private static EvdeFen.Sql.ColumnInfo Aliased(EvdeFen.Sql.ColumnInfo info, string alias)
 		{
-			return ColumnInfo.CreateFrom(info, info.GetOrdinal(), info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetTableAlias(), info.GetColumnName(), alias, info.GetDataType(), info.GetBinaryDataType(), info.GetColumnSize(), info.GetPrecision(), info.GetScale(), info.GetIsDbGenerated(), info.GetIsOwnedByDB(), info.GetIsHidden(), info.GetIsNullable(), info.GetIsReadonly(), info.GetIsKey(), info.GetIsAutoIncrement(), info.GetDescription(), info.GetReference());
+			return EvdeFen.Sql.ColumnInfo.CreateFrom(info, info.GetOrdinal(), info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), info.GetTableAlias(), info.GetColumnName(), alias, info.GetDataType(), info.GetBinaryDataType(), info.GetColumnSize(), info.GetPrecision(), info.GetScale(), info.GetIsDbGenerated(), info.GetIsOwnedByDB(), info.GetIsHidden(), info.GetIsNullable(), info.GetIsReadonly(), info.GetIsKey(), info.GetIsAutoIncrement(), info.GetDescription(), info.GetReference());
 		}
 
 		private int Count { get { return rows == null ? 0 : rows.H(); } }
@@ -143,7 +143,7 @@ namespace FacebookConnector
 
 		public override bool Absolute(int row) { index = row - 1; return index >= 0 && index < Count; }
 		public override void Close() { index = Count; }
-		public override ColumnInfo[] GetMetadata() { return columns; }
+		public override EvdeFen.Sql.ColumnInfo[] GetMetadata() { return columns; }
 		public override int GetColumnCount() { return columns.Length; }
 		public override void AddNextPageWatcher(INextPageWatcher watcher) { watchers.Add(watcher); }
 
@@ -168,15 +168,15 @@ namespace FacebookConnector
 			{
 				switch (dataType)
 				{
-					case ColumnInfo.DATA_TYPE_BOOLEAN: return Strings.xj(text, false);
-					case ColumnInfo.DATA_TYPE_SMALLINT: return short.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_FLOAT: return float.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_DECIMAL: return decimal.Parse(text, CultureInfo.InvariantCulture);
-					case ColumnInfo.DATA_TYPE_DATE:
-					case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_BOOLEAN: return Strings.xj(text, false);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_SMALLINT: return short.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_FLOAT: return float.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_DECIMAL: return decimal.Parse(text, CultureInfo.InvariantCulture);
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_DATE:
+					case EvdeFen.Sql.ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal);
 					default: return text;
 				}
 			}
@@ -219,7 +219,7 @@ namespace FacebookConnector
 				columns = columnMap.H(table.ToLowerInvariant());
 			}
 			int i = columns == null ? -1 : columns.C(column.GetColumnName());
-			ColumnInfo info = i >= 0 ? columns.Info(i) : new ColumnInfo(column.GetColumnName(), ColumnInfo.DATA_TYPE_VARCHAR, 2000);
+			EvdeFen.Sql.ColumnInfo info = i >= 0 ? columns.Info(i) : new EvdeFen.Sql.ColumnInfo(column.GetColumnName(), EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000);
 			SqlColumnMeta meta = new SqlColumnMeta(info);
 			if (column is SqlFormulaColumn && builder != null)
 			{
@@ -259,7 +259,7 @@ namespace FacebookConnector
 		public SchemaSqlVisitor(ConnectionSession connection, string table, ResultList<IParameterBag> rows, ResultList<IParameterBag> fields)
 		{
 			this.table = table;
-			List<ColumnInfo> list = new List<ColumnInfo>();
+			List<EvdeFen.Sql.ColumnInfo> list = new List<EvdeFen.Sql.ColumnInfo>();
 			if (fields != null)
 			{
 				foreach (IParameterBag field in fields)
@@ -267,7 +267,7 @@ namespace FacebookConnector
 					string name = field.wf("ColumnName") ?? field.wf("Name");
 					if (!Strings.vN(name))
 					{
-						list.Add(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+						list.Add(new EvdeFen.Sql.ColumnInfo(name, EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 					}
 				}
 			}
@@ -283,7 +283,7 @@ namespace FacebookConnector
 		public void Visit(SqlColumn column)
 		{
 			int i = columns.C(column.GetColumnName());
-			column.SetMetadata(new SqlColumnMeta(i >= 0 ? columns.Info(i) : new ColumnInfo(column.GetColumnName(), ColumnInfo.DATA_TYPE_VARCHAR, 2000)));
+			column.SetMetadata(new SqlColumnMeta(i >= 0 ? columns.Info(i) : new EvdeFen.Sql.ColumnInfo(column.GetColumnName(), EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000)));
 		}
 	}
 
