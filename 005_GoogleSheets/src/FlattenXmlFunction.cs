@@ -26,7 +26,7 @@ namespace GoogleSheets
             {
                 xpathArgs[i - 1] = args[i];
             }
-            return xpathFlatten.EvaluateXPathFlatten(args[0], xpathArgs);
+            return xpathFlatten.Evaluate(args[0], xpathArgs);
         }
 
         /// <summary>

@@ -17,7 +17,7 @@ namespace GoogleSheets
             }
             // The shared static evaluator takes the value with an empty option list; trimming is
             // done there.
-            return trimEvaluator.Pk(args[0], new string[0]);
+            return trimEvaluator.Evaluate(args[0], new string[0]);
         }
 
         private static TextEvaluator trimEvaluator = new TextEvaluator();

@@ -16,7 +16,7 @@ namespace GoogleSheets
             {
                 throw FunctionErrors.CreateException("YEAR", "You must set one parameter.", new object[0]);
             }
-            return yearEvaluator.Pk(args[0], new string[0]);
+            return yearEvaluator.Evaluate(args[0], new string[0]);
         }
 
         /// <summary>

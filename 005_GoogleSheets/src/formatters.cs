@@ -23,7 +23,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateCurrentFileTime(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			// The "file" specifier formats the current time as a file time.
 			string type = NumberFormatter.R().Mv("file");
 			return type;
@@ -36,7 +36,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIndexOf(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1) {
 				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
 			}
@@ -65,7 +65,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateXPathFlatten(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			ObjectList listOfValues = new ObjectList();
 			string delimiter = ",";
 
@@ -111,7 +111,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateFloorValue(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			// A non-numeric value parses as 0d and so floors to 0. Negative values round toward
 			// negative infinity, so -1.5 gives -2.
 			string val = ErrorContext.fa(Math.Floor(ErrorContext.YU(info, 0d)));
@@ -125,7 +125,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateFromFileTime(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			try{
 				// The attribute value is parsed as a file time, with NumberFormatter.R() as the
 				// fallback. Both parse and format failures come back as ApiException.
@@ -145,11 +145,11 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateAbsolutePath(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			// An empty path returns an empty string rather than resolving to the current
 			// directory.
 			if(!ErrorContext.fY(info)) {
-				return ErrorContext.PD(PathResolver.R(info));
+				return ErrorContext.PD(new FilePath(info));
 			} else {
 				return "";
 			}
@@ -182,7 +182,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateLength(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string length;
 			// An empty value reports length 0.
 			if(ErrorContext.fY(info)) {
@@ -200,7 +200,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateRootDirectory(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string root;
 			// An empty path returns an empty root rather than calling ErrorContext.Pw.
 			if(ErrorContext.fY(info)) {
@@ -309,7 +309,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIsGreater(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			// Only the comparison value is required. The true and false strings default to "true"
 			// and "false".
 			if(args.Length < 1){
@@ -336,7 +336,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateNewGuid(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			bool slashes = false;
 			if(args != null && args.Length > 0){
 				// An argument that does not convert to a boolean falls back to false.
@@ -360,7 +360,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string ColorizeMirorelScript(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string working = info;
 			working = tagRegex.Replace(working, new MatchEvaluator(ReplaceTags));
 			string result = working;
@@ -432,7 +432,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string HighlightKeyword(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1){
 				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 			}
@@ -461,7 +461,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateHtmlDecode(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string devalue;
 			// An empty value returns an empty string without calling the decoder.
 			if(ErrorContext.fY(info)) {
@@ -479,7 +479,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateHtmlEncode(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string encval;
 			// An empty value short-circuits to an empty string before any encoding.
 			if(ErrorContext.fY(info)) {
@@ -503,7 +503,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIfMatches(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string trueVal = "true";
 			string falseVal = "false";
 			if(args.Length < 1){
@@ -527,7 +527,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIfBoolean(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string trueVal = "true";
 			string falseVal = "false";
 			if(args.Length > 0){
@@ -580,7 +580,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateInsertString(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			if(args.Length < 2){
 				throw new ApiException(ErrorContext.GetFunctionName(this), "Not enough arguments.");
 			}
@@ -602,7 +602,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIfAlpha(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
 			// An empty value is not alphabetic; at least one character is required.
@@ -628,7 +628,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIfAlphaNumeric(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
 			if(ErrorContext.fY(info)) {
@@ -654,7 +654,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIsBetween(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			if(args.Length < 2){
 				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set two parameters.");
 			}
@@ -680,7 +680,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIsChildPath(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1){
 				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 			}
@@ -711,7 +711,7 @@ namespace GoogleSheets{
 			return description;
 		}
 
-		public override string EvaluateIfDigits(string info, string[] args){
+		public override string Evaluate(string info, string[] args){
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
 			// An empty value is treated as not numeric.

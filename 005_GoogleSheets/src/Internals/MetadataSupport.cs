@@ -125,6 +125,8 @@ namespace GoogleSheets {
 	/// <summary>Matches a value against a pattern that ErrorContext.ToLikePattern made, any case.</summary>
 	internal static class LikeMatcher {
 		public static bool IsMatch(string value, string pattern) { return value != null && Regex.IsMatch(value, pattern, RegexOptions.IgnoreCase | RegexOptions.Singleline); }
+		/// <summary>Whether a value matches a LIKE pattern ('%' any text, '_' one character).</summary>
+		public static bool C(string value, string like) { return IsMatch(value, ErrorContext.ToLikePattern(like)); }
 	}
 
 	/// <summary>

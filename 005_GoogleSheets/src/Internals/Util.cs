@@ -10,7 +10,7 @@ namespace GoogleSheets {
 	/// case-insensitive comparison, parsing with a default, splitting, joining, formatting and
 	/// escaping.
 	/// </summary>
-	internal static class ErrorContext {
+	internal static partial class ErrorContext {
 		public static bool fY(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsEmpty(string value) { return string.IsNullOrEmpty(value); }
