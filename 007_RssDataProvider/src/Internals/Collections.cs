@@ -15,6 +15,7 @@ internal class ItemList<T> : List<T>
     public T M(int i) => this[i];
     public T Lookup(int i) => this[i];
     public T k(int i) => this[i];
+    public T f(int i) => this[i];
     public int k() => Count;
     public T Od(int i) => this[i];
     public T Get(int i) => this[i];

@@ -117,6 +117,9 @@ namespace RssDataProvider
         public static string Substring(string s, int start, int end) => D(s, start, end);
         public static string Substring(string s, int start) => s.Substring(start);
         public static string o(string s, int start) => s.Substring(start);
+        /// <summary>Part of a byte array (start, count).</summary>
+        public static byte[] Y(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
+        public static bool nw(string a, string b) => string.Equals(a, b);
         /// <summary>Trimmed text; with notNull, never null.</summary>
         public static string HO(string s, bool notNull) => s == null ? (notNull ? "" : null) : s.Trim();
         /// <summary>Never null.</summary>

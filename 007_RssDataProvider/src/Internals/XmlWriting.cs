@@ -146,6 +146,10 @@ namespace RssDataProvider
         public void u(byte[] bytes) => data.Write(bytes, 0, bytes.Length);
         public void i() => data.SetLength(0);
         public byte[] ToArray() => data.ToArray();
+        public void N(byte b) => data.WriteByte(b);
+        public byte[] o() => data.ToArray();
+        /// <summary>Whether two byte arrays hold the same bytes (two nulls are equal).</summary>
+        public static bool L(byte[] a, byte[] b) => a == null || b == null ? a == b : System.Linq.Enumerable.SequenceEqual(a, b);
     }
 
     /// <summary>A stream written to: el writes bytes, gX closes.</summary>
@@ -185,5 +189,7 @@ namespace RssDataProvider
     {
         public static string f(string s, int start, int end) => s.Substring(start, end - start);
         public static string nf(string s, int start) => s.Substring(start);
+        /// <summary>A copy of the bytes (null stays null).</summary>
+        public static byte[] k(byte[] b) => b == null ? null : (byte[])b.Clone();
     }
 }
