@@ -1,0 +1,115 @@
+using System;
+using System.Collections.Generic;
+
+namespace FacebookConnector
+{
+	// Types that the first commit's interfaces of the socket, row-set and template components name
+	// (IConnectionCommands, IStreamReader, IRowSet ..., INodeFactory, IErrorSink ...) and that stand
+	// nowhere in it. Their callers use no member of them: each is the type alone.
+
+	/// <summary>A row, as the row-set interfaces hand it (GetRow, GetRows, GetTable).</summary>
+	internal interface tQm
+	{
+	}
+
+	/// <summary>A row set opened by name (IConnectionCommands.Open).</summary>
+	internal interface tQe
+	{
+	}
+
+	/// <summary>A table opened from bytes (IConnectionCommands.OpenTable).</summary>
+	internal interface tQO
+	{
+	}
+
+	/// <summary>A session of the connection commands (CreateSession, Connect).</summary>
+	internal interface tOg
+	{
+	}
+
+	/// <summary>The options a connection is made with (Connect, Reconnect).</summary>
+	internal interface tmw
+	{
+	}
+
+	/// <summary>The handler of the connection commands (SetHandler).</summary>
+	internal interface tBN
+	{
+	}
+
+	/// <summary>The handler of the stream reader (IStreamReader.SetHandler).</summary>
+	internal interface tBJ
+	{
+	}
+
+	/// <summary>The three status codes that StatusCodes sets: v, G and f.</summary>
+	internal class tmy
+	{
+		protected internal static int v;
+		protected internal static int G;
+		protected internal static int f;
+	}
+
+	/// <summary>A key a connection or stream is signed with.</summary>
+	internal class SigningKey
+	{
+	}
+
+	/// <summary>An error a component reports to its listener (OnError, OnClose, OnTimeout, SetError).</summary>
+	internal class ProviderException : ConnectorException
+	{
+		public ProviderException(string code, string message) : base(code, message)
+		{
+		}
+	}
+
+	/// <summary>A path a filter is matched on (IFilter).</summary>
+	internal class PathHelper
+	{
+	}
+
+	/// <summary>A tag of the template language (IJoinWriter).</summary>
+	internal class TagElement
+	{
+	}
+
+	/// <summary>A node a node factory makes (INodeFactory, NamespaceRegistry).</summary>
+	internal class eL
+	{
+	}
+
+	/// <summary>The parent of a child node factory (INodeFactoryWithChild).</summary>
+	internal class CP
+	{
+	}
+
+	/// <summary>A compound filter node (IFilterEvaluator).</summary>
+	internal class CompoundNode
+	{
+	}
+
+	/// <summary>An entry of a file store listing (IFileStore.List).</summary>
+	internal class FileEntry
+	{
+	}
+
+	/// <summary>The metadata of an entity set a batch writer writes (IBatchWriter).</summary>
+	internal class EntityMetadata
+	{
+	}
+
+	/// <summary>The context the template language's elements and writers run in.</summary>
+	internal class ExecutionContext
+	{
+	}
+
+	/// <summary>The elements an error sink is given (IErrorSink).</summary>
+	internal class ElementList
+	{
+	}
+
+	/// <summary>The header, cookie and parameter map of the HTTP components, keyed by name.</summary>
+	internal class JsonParser
+	{
+	}
+}
