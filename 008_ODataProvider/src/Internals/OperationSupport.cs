@@ -56,7 +56,12 @@ namespace ODataProvider
 		/// </summary>
 		public static bool F(CommandArguments args, byte[] certificate, bool accepted)
 		{
-			string wanted = args == null ? null : args.DL("sslcert");
+			return J(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
+		}
+
+		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
+		public static bool J(string wanted, string logFile, byte[] certificate, bool accepted)
+		{
 			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
 			if (wanted.Trim() == "*") return true;
 			if (certificate == null) return false;

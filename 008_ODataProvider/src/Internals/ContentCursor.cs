@@ -1,0 +1,189 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// A JSON document read whole and walked by path: "/" is the document (named "json"), "/[2]"
+	/// its second child, "/name" its first child of that name; the current element's name, text and
+	/// children are read at the path set.
+	/// </summary>
+	internal sealed class ContentCursor
+	{
+		private sealed class Node
+		{
+			public string Name;
+			public string Text;
+			public int Type;
+			public Node Parent;
+			public readonly List<Node> Children = new List<Node>();
+		}
+
+		private Node root;
+		private Node current;
+		private string path = "/";
+
+		/// <summary>Reads the document.</summary>
+		public void n(string text)
+		{
+			int position = 0;
+			this.root = Read(text ?? "", ref position, "json", null);
+			this.current = this.root;
+			this.path = "/";
+		}
+
+		/// <summary>Sets the path of the current element.</summary>
+		public void Y(string value)
+		{
+			if (this.root == null) throw new CompileException("JsonPath", "No JSON document was read.");
+			Node node = this.root;
+			foreach (string segment in (value ?? "/").Split(new char[] { '/' }, StringSplitOptions.RemoveEmptyEntries))
+			{
+				Node next = null;
+				if (segment.StartsWith("[") && segment.EndsWith("]"))
+				{
+					int index = int.Parse(segment.Substring(1, segment.Length - 2));
+					if (index < 0) index = node.Children.Count + 1 + index;
+					if (index >= 1 && index <= node.Children.Count) next = node.Children[index - 1];
+				}
+				else
+				{
+					foreach (Node child in node.Children) if (child.Name == segment) { next = child; break; }
+				}
+				if (next == null) throw new CompileException("JsonPath", "The path " + value + " names no element.");
+				node = next;
+			}
+			this.current = node;
+			this.path = value;
+		}
+
+		/// <summary>The path of the current element.</summary>
+		public string E() { return this.path; }
+
+		/// <summary>The name of the current element.</summary>
+		public string G() { return this.current.Name; }
+
+		/// <summary>The text of the current element (a string without its quotes; an object or array as JSON).</summary>
+		public string x() { return this.current.Text; }
+
+		/// <summary>How many children the current element has.</summary>
+		public int f() { return this.current.Children.Count; }
+
+		/// <summary>The text of the first element of that name, searched depth first, or null.</summary>
+		public string Find(string name)
+		{
+			return Find(this.root, name);
+		}
+
+		private static string Find(Node node, string name)
+		{
+			if (node == null) return null;
+			if (node.Name == name && node.Children.Count == 0) return node.Text;
+			foreach (Node child in node.Children)
+			{
+				string found = Find(child, name);
+				if (found != null) return found;
+			}
+			return null;
+		}
+
+		private Node Read(string text, ref int position, string name, Node parent)
+		{
+			SkipSpace(text, ref position);
+			Node node = new Node { Name = name, Parent = parent };
+			if (position >= text.Length) throw new CompileException("JsonParse", "Unexpected end of the JSON document.");
+			int start = position;
+			char c = text[position];
+			if (c == '{')
+			{
+				node.Type = 1;
+				position++;
+				SkipSpace(text, ref position);
+				if (text[position] == '}') position++;
+				else
+				{
+					while (true)
+					{
+						SkipSpace(text, ref position);
+						string key = ReadString(text, ref position);
+						SkipSpace(text, ref position);
+						Expect(text, ref position, ':');
+						node.Children.Add(Read(text, ref position, key, node));
+						SkipSpace(text, ref position);
+						if (text[position] == ',') { position++; continue; }
+						Expect(text, ref position, '}');
+						break;
+					}
+				}
+				node.Text = text.Substring(start, position - start);
+			}
+			else if (c == '[')
+			{
+				node.Type = 2;
+				position++;
+				SkipSpace(text, ref position);
+				if (text[position] == ']') position++;
+				else
+				{
+					while (true)
+					{
+						node.Children.Add(Read(text, ref position, "", node));
+						SkipSpace(text, ref position);
+						if (text[position] == ',') { position++; continue; }
+						Expect(text, ref position, ']');
+						break;
+					}
+				}
+				node.Text = text.Substring(start, position - start);
+			}
+			else if (c == '"')
+			{
+				node.Type = 3;
+				node.Text = ReadString(text, ref position);
+			}
+			else
+			{
+				while (position < text.Length && ",}] \t\r\n".IndexOf(text[position]) < 0) position++;
+				node.Text = text.Substring(start, position - start);
+				node.Type = node.Text == "null" ? 5 : node.Text == "true" || node.Text == "false" ? 6 : 4;
+			}
+			return node;
+		}
+
+		private static string ReadString(string text, ref int position)
+		{
+			Expect(text, ref position, '"');
+			StringBuilder value = new StringBuilder();
+			while (text[position] != '"')
+			{
+				char c = text[position++];
+				if (c != '\\') { value.Append(c); continue; }
+				char e = text[position++];
+				switch (e)
+				{
+					case 'n': value.Append('\n'); break;
+					case 'r': value.Append('\r'); break;
+					case 't': value.Append('\t'); break;
+					case 'b': value.Append('\b'); break;
+					case 'f': value.Append('\f'); break;
+					case 'u': value.Append((char)Convert.ToInt32(text.Substring(position, 4), 16)); position += 4; break;
+					default: value.Append(e); break;
+				}
+			}
+			position++;
+			return value.ToString();
+		}
+
+		private static void Expect(string text, ref int position, char c)
+		{
+			if (position >= text.Length || text[position] != c) throw new CompileException("JsonParse", "Expected '" + c + "' at " + position + " of the JSON document.");
+			position++;
+		}
+
+		private static void SkipSpace(string text, ref int position)
+		{
+			while (position < text.Length && char.IsWhiteSpace(text[position])) position++;
+		}
+	}
+}
