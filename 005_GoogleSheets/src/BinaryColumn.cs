@@ -1,3 +1,4 @@
+using System.Diagnostics.Contracts;
 namespace GoogleSheets
 {
 	/// <summary>

@@ -238,7 +238,7 @@ namespace GoogleSheets
 		public bool MatchesExpression(IColumnExpression other)
 		{
 			bool result;
-			if (!StringUtil2.NamesEqual(GetAlias(), other.GetAlias()))
+			if (!ErrorContext.YP(GetAlias(), other.GetAlias()))
 			{
 				result = false;
 			}

@@ -120,6 +120,34 @@ namespace GoogleSheets {
 	/// <summary>The type name of an engine data type.</summary>
 	internal static class DataTypeNames {
 		public static string GetName(int dataType) { return ColumnFactory.A(dataType); }
+
+		/// <summary>The digits a value of a number type holds (0 for other types).</summary>
+		public static int GetPrecision(int dataType) {
+			switch (dataType) {
+				case ColumnInfo.DATA_TYPE_TINYINT: return 3;
+				case ColumnInfo.DATA_TYPE_SMALLINT: return 5;
+				case ColumnInfo.DATA_TYPE_INTEGER: return 10;
+				case ColumnInfo.DATA_TYPE_BIGINT: return 19;
+				case ColumnInfo.DATA_TYPE_FLOAT: return 7;
+				case ColumnInfo.DATA_TYPE_DOUBLE: return 15;
+				case ColumnInfo.DATA_TYPE_DECIMAL: return 28;
+				default: return 0;
+			}
+		}
+		/// <summary>The digits after the point of a number type (a decimal keeps 10, the others none).</summary>
+		public static int GetScale(int dataType) { return dataType == ColumnInfo.DATA_TYPE_DECIMAL ? 10 : 0; }
+		/// <summary>The width of a value: a number's digits, sign and point; a date's text; 0 when unbounded.</summary>
+		public static int GetColumnSize(int dataType, int scale) {
+			int precision = GetPrecision(dataType);
+			if (precision > 0) return precision + 1 + (scale > 0 ? 1 : 0);
+			switch (dataType) {
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return 5;
+				case ColumnInfo.DATA_TYPE_DATE: return 10;
+				case ColumnInfo.DATA_TYPE_TIMESTAMP: return 23;
+				case ColumnInfo.DATA_TYPE_TIME: return 12;
+				default: return 0;
+			}
+		}
 	}
 
 	/// <summary>Matches a value against a pattern that ErrorContext.ToLikePattern made, any case.</summary>
