@@ -100,6 +100,10 @@ namespace ceo190K {
 		public int o() {
 			return entries.Count;
 		}
+		/// <summary>A cursor over the keys.</summary>
+		public IOF N() {
+			return new IOF(Keys());
+		}
 		public string[] Keys() {
 			string[] keys = new string[entries.Count];
 			entries.Keys.CopyTo(keys, 0);

@@ -215,6 +215,12 @@ namespace ceo190K {
 		internal static void Y(string language) {
 			asi = language;
 		}
+
+		/// <summary>A coded error whose message the layer's table gives in the language set, formatted with its arguments.</summary>
+		internal static bA B(IP messages, string code, string message, params object[] args) {
+			string text = messages == null ? message : AL.tN(messages.v(asi, message), message);
+			return Vz.j(code, text, args ?? new object[0]);
+		}
 	}
 
 	/// <summary>The provider's error, as a DbException; L turns any error into one.</summary>

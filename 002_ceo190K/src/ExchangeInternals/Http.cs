@@ -21,7 +21,7 @@ namespace ceo190K {
 		internal string formEncoding = "URLENCODED";
 		internal string method = null;
 		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-		internal readonly List<KeyValuePair<string, string>> headers = new List<KeyValuePair<string, string>>();
+		internal readonly IOj headers = new IOj();
 
 		public Ij(IrX settings) {
 			this.settings = settings ?? new IrX();
@@ -40,8 +40,16 @@ namespace ceo190K {
 			}
 		}
 		public void W(string name, string value) {
-			headers.Add(new KeyValuePair<string, string>(name, value));
+			headers.j(name, value);
 		}
+		/// <summary>Sets a header (replacing one of the same name).</summary>
+		public void A(string name, string value) {
+			headers.j(name, value);
+		}
+		/// <summary>The headers to send, by name.</summary>
+		public IOj Cy() { return headers; }
+		/// <summary>The URL.</summary>
+		public string sz() { return url; }
 	}
 
 	/// <summary>
@@ -54,6 +62,12 @@ namespace ceo190K {
 		internal readonly List<KeyValuePair<string, object>> form = new List<KeyValuePair<string, object>>();
 		private string responseContentType = "";
 		private int statusCode = 0;
+		private string statusText = "";
+		private IE listener = null;
+		private readonly IOj responseHeaders = new IOj();
+		private readonly IOj cookies = new IOj();
+		private string issuer = "";
+		private string subject = "";
 
 		public IN(Ij settings) {
 			this.settings = settings;
@@ -63,6 +77,107 @@ namespace ceo190K {
 		public void Q(string name, byte[] value) { form.Add(new KeyValuePair<string, object>(name, value)); }
 		public string M() { return responseContentType; }
 		public int StatusCode() { return statusCode; }
+		/// <summary>The status code of the response.</summary>
+		public int W() { return statusCode; }
+		/// <summary>The status line of the response ("200 OK").</summary>
+		public string x() { return statusCode + (AL.fM(statusText) ? "" : " " + statusText); }
+		/// <summary>The headers of the response (lower-case names).</summary>
+		public IOj F() { return responseHeaders; }
+		/// <summary>The cookies the response set.</summary>
+		public IOj k() { return cookies; }
+		/// <summary>The issuer and the subject of the server's certificate, or "".</summary>
+		public string S() { return issuer; }
+		public string L() { return subject; }
+		/// <summary>The body to send.</summary>
+		public string p() { return body ?? ""; }
+		/// <summary>Hands the response to a listener: its headers, then its body in chunks, then the end of the record.</summary>
+		public void S(IE responseListener) { listener = responseListener; }
+		/// <summary>
+		/// Parses what the listener's decoder has taken so far: the readers behind the listener read
+		/// the text as it comes, so nothing waits here.
+		/// </summary>
+		public void j() { }
+
+		/// <summary>Sends the request with a method and streams the response to the listener.</summary>
+		public void j(string method) {
+			settings.xd(method);
+			HttpWebResponse response = Send();
+			using (response) {
+				Take(response);
+				if (listener != null) {
+					foreach (string name in response.Headers.AllKeys) {
+						listener.M(name, response.Headers[name]);
+					}
+				}
+				using (Stream stream = response.GetResponseStream()) {
+					byte[] buffer = new byte[8192];
+					long position = 0;
+					int read;
+					while ((read = stream.Read(buffer, 0, buffer.Length)) > 0) {
+						if (listener != null) {
+							byte[] chunk = new byte[read];
+							Array.Copy(buffer, chunk, read);
+							listener.c(1, position, read, chunk);
+						}
+						position += read;
+					}
+				}
+				if (listener is j) {
+					((j)listener).q(1);
+				}
+			}
+		}
+
+		/// <summary>Sends the request with a method and returns the body as bytes.</summary>
+		internal byte[] Bytes(string method) {
+			settings.xd(method);
+			using (HttpWebResponse response = Send()) {
+				Take(response);
+				using (Stream stream = response.GetResponseStream())
+				using (MemoryStream copy = new MemoryStream()) {
+					stream.CopyTo(copy);
+					return copy.ToArray();
+				}
+			}
+		}
+
+		/// <summary>Sends the request and returns the response, or throws the HTTP error with its body.</summary>
+		private HttpWebResponse Send() {
+			HttpWebRequest request = Prepare();
+			try {
+				return (HttpWebResponse)request.GetResponse();
+			} catch (WebException ex) {
+				HttpWebResponse response = ex.Response as HttpWebResponse;
+				if (response == null) {
+					throw new Ab(ex);
+				}
+				string text = Read(response);
+				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : text });
+			}
+		}
+
+		/// <summary>Keeps the status, headers and cookies of a response.</summary>
+		private void Take(HttpWebResponse response) {
+			statusCode = (int)response.StatusCode;
+			statusText = response.StatusDescription ?? "";
+			responseContentType = response.ContentType ?? "";
+			foreach (string name in response.Headers.AllKeys) {
+				responseHeaders.j(name.ToLowerInvariant(), response.Headers[name]);
+			}
+			foreach (Cookie cookie in response.Cookies) {
+				cookies.j(cookie.Name, cookie.Value);
+			}
+			string setCookie = response.Headers["Set-Cookie"];
+			if (!AL.fM(setCookie) && response.Cookies.Count == 0) {
+				foreach (string part in setCookie.Split(',')) {
+					string pair = part.Split(';')[0];
+					int eq = pair.IndexOf('=');
+					if (eq > 0) {
+						cookies.j(pair.Substring(0, eq).Trim(), pair.Substring(eq + 1).Trim());
+					}
+				}
+			}
+		}
 		public void r() {
 			body = null;
 			form.Clear();
@@ -70,6 +185,35 @@ namespace ceo190K {
 
 		/// <summary>Sends the request and returns the response text.</summary>
 		public string y() {
+			HttpWebRequest request = Prepare();
+			byte[] payload = this.payload;
+			string method = request.Method;
+			HttpWebResponse response;
+			try {
+				response = (HttpWebResponse)request.GetResponse();
+			}
+			catch (WebException ex) {
+				response = ex.Response as HttpWebResponse;
+				if (response == null) {
+					throw new Ab(ex);
+				}
+				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
+				string text = Read(response);
+				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
+					return text;
+				}
+				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
+			}
+			Take(response);
+			string result = Read(response);
+			Record(method, payload, result);
+			return result;
+		}
+
+		private byte[] payload;
+
+		/// <summary>The web request of the settings, with its body written.</summary>
+		private HttpWebRequest Prepare() {
 			string method = settings.method;
 			byte[] payload = null;
 			string contentType = settings.contentType;
@@ -104,8 +248,13 @@ namespace ceo190K {
 			if (!AL.fM(settings.accept)) {
 				request.Accept = settings.accept;
 			}
-			foreach (KeyValuePair<string, string> header in settings.headers) {
-				request.Headers[header.Key] = header.Value;
+			foreach (string name in settings.headers.Keys()) {
+				string value = Convert.ToString(settings.headers.p(name));
+				if (ItW.I(name, "accept")) {
+					request.Accept = value;
+				} else {
+					request.Headers[name] = value;
+				}
 			}
 			if (!AL.fM(settings.connectionId)) {
 				request.Headers["X-ConnectionId"] = settings.connectionId;
@@ -120,26 +269,8 @@ namespace ceo190K {
 					stream.Write(payload, 0, payload.Length);
 				}
 			}
-
-			HttpWebResponse response;
-			try {
-				response = (HttpWebResponse)request.GetResponse();
-			}
-			catch (WebException ex) {
-				response = ex.Response as HttpWebResponse;
-				if (response == null) {
-					throw new Ab(ex);
-				}
-				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
-				string text = Read(response);
-				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
-					return text;
-				}
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
-			}
-			string result = Read(response);
-			Record(method, payload, result);
-			return result;
+			this.payload = payload;
+			return request;
 		}
 
 		/// <summary>
@@ -239,10 +370,30 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Runs an IN request and returns the response text.</summary>
+	/// <summary>Runs an IN request and returns the response text (m, H, B) or bytes (T); T() gives the last text.</summary>
 	internal class Ir {
+		private string last = null;
+
 		public string m(IN request) {
 			return request.y();
+		}
+		public string H(IN request, string method) {
+			request.settings.xd(method);
+			return last = request.y();
+		}
+		public byte[] T(IN request, string method) {
+			byte[] bytes = request.Bytes(method);
+			last = System.Text.Encoding.UTF8.GetString(bytes);
+			return bytes;
+		}
+		public string T() { return last; }
+		public string B(IN request, string method, string charset) {
+			byte[] bytes = request.Bytes(method);
+			Encoding encoding = Encoding.UTF8;
+			if (!AL.fM(charset)) {
+				try { encoding = Encoding.GetEncoding(charset); } catch (ArgumentException) { }
+			}
+			return last = encoding.GetString(bytes);
 		}
 	}
 
@@ -262,9 +413,9 @@ namespace ceo190K {
 	}
 
 	/// <summary>An operation failure wrapping the error that caused it.</summary>
-	internal class Ab : Exception {
-		public Ab(string message) : base(message) { }
-		public Ab(Exception inner) : base(inner.Message, inner) { }
+	internal class Ab : bA {
+		public Ab(string message) : base("", message) { }
+		public Ab(Exception inner) : base("", inner.Message, inner) { }
 	}
 
 	/// <summary>Builds coded errors from a format and its arguments.</summary>

@@ -1,0 +1,150 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>
+	/// The OData layer's list: the part's list (INb) with the members its callers use: V counts,
+	/// H and j read an entry, W the last entry, Y inserts at a place, Sort takes an untyped comparer.
+	/// </summary>
+	internal class IOY<T> : INb<T> {
+		public IOY() { }
+		public IOY(int capacity) { Capacity = capacity; }
+		public int V() { return Count; }
+		public T H(int index) { return this[index]; }
+		public T j(int index) { return this[index]; }
+		public T W() { return Count == 0 ? default(T) : this[Count - 1]; }
+		public void Y(T item, int index) { Insert(index, item); }
+		public void Sort(IComparer comparer) { Sort((a, b) => comparer.Compare(a, b)); }
+	}
+
+	/// <summary>
+	/// A property of an entity or complex type in a service's metadata: name (u), EDM type (e),
+	/// nullable (T), max length (w), scale (x), precision (U), other attributes (M), whether it is
+	/// in the key (D), required (a), a collection (P), its enum members (E), its complex or enum
+	/// type (t) and the navigation that refers to it (d). As a comparer it orders by name.
+	/// </summary>
+	internal class gEm : IComparer {
+		public string u = "";
+		public string e = "";
+		public bool T = true;
+		public string w = "";
+		public int x = -1;
+		public int U = -1;
+		public INq<string, string> M = new INq<string, string>();
+		public bool D = false;
+		public bool a = false;
+		public bool P = false;
+		public IOY<VzN> E = null;
+		public VzC t = null;
+		public VzO d = null;
+
+		public int Compare(object first, object second) {
+			return String.Compare(((gEm)first).u, ((gEm)second).u, StringComparison.OrdinalIgnoreCase);
+		}
+	}
+
+	/// <summary>
+	/// A referential constraint of a navigation or association: the principal and dependent roles
+	/// (C, M), their names (J, u), the property and the property it refers to (p, F), and the
+	/// association it belongs to (Q).
+	/// </summary>
+	internal class gEP {
+		public string C = "";
+		public string M = "";
+		public string J = "";
+		public string u = "";
+		public string p = "";
+		public string F = "";
+		public Vzm Q = null;
+
+		public gEP() { }
+		public gEP(Vzm association) { Q = association; }
+	}
+
+	/// <summary>The message table of a layer: v gives a message in a language.</summary>
+	internal interface IP {
+		string v(string language, string message);
+	}
+
+	/// <summary>The events of an HTTP response: its headers (M) and its body as byte chunks (c, type 1).</summary>
+	internal interface IE {
+		void M(string name, string value);
+		void c(int type, long position, int length, byte[] buffer);
+	}
+
+	/// <summary>The end of a level of the response; level 1 ends a record.</summary>
+	internal interface j {
+		void q(int index);
+	}
+
+	/// <summary>Takes decoded characters (from AC).</summary>
+	internal interface bL {
+		void s(char[] buffer, int start, int length);
+	}
+
+	/// <summary>
+	/// A response reader of the OData layer: takes the charset (at), content type (ai), protocol
+	/// version (aU), whether to add the headers to the output (aO) from which response (ae) and URL
+	/// (gz), the text in chunks (te); ga tells whether it has read all it wants, gg finishes a record.
+	/// </summary>
+	internal interface Vzr {
+		void at(string charset);
+		void ai(string contentType);
+		void aU(string version);
+		void aO(bool value);
+		void ae(IN response);
+		void gz(string url);
+		bool ga();
+		void gg();
+		void te(char[] buffer, int offset, int count);
+	}
+
+	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
+	internal class AC {
+		private readonly Decoder decoder;
+		private readonly bL sink;
+
+		public AC(string charset, bL sink) {
+			Encoding encoding;
+			try {
+				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));
+			} catch (ArgumentException) {
+				encoding = Encoding.UTF8;
+			}
+			decoder = encoding.GetDecoder();
+			this.sink = sink;
+		}
+
+		public void m(byte[] buffer, int offset, int count) {
+			char[] chars = new char[decoder.GetCharCount(buffer, offset, count)];
+			int length = decoder.GetChars(buffer, offset, count, chars, 0);
+			if (length > 0) {
+				sink.s(chars, 0, length);
+			}
+		}
+	}
+
+	/// <summary>
+	/// An operation of a session-based service: n sends a body to a URL with the connection's
+	/// settings; T keeps the last response, whose cookies (T.k()) later calls read.
+	/// </summary>
+	internal class Vzs {
+		protected internal IN T = null;
+
+		protected internal string n(IKd context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
+			Ij request = new Ij(context.qa());
+			request.lM(url);
+			request.xd(method);
+			request.xi(AL.tN(contentType, "application/json"));
+			request.u("application/json");
+			if (!AL.fM(context.nU("cookies"))) {
+				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
+			}
+			T = new IN(request);
+			T.r(body);
+			return new Ir().m(T);
+		}
+	}
+}
