@@ -15,11 +15,11 @@ namespace ODataProvider
 	}
 
 	/// <summary>The error an operation raises over a client error or with its own message.</summary>
-	internal class ClientException : Exception
+	internal class ClientException : CompileException
 	{
-		public ClientException(string message) : base(message) { }
+		public ClientException(string message) : base("", message) { }
 
-		public ClientException(Exception inner) : base(inner == null ? "" : inner.Message, inner) { }
+		public ClientException(Exception inner) : base("", inner == null ? "" : inner.Message, inner) { }
 	}
 
 	/// <summary>

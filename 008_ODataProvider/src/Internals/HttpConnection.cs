@@ -795,6 +795,22 @@ namespace ODataProvider
 			else File.WriteAllText(file, text);
 		}
 
+		/// <summary>A free file name beside an existing one in the folder: "name (1).ext", "name (2).ext" ...</summary>
+		public static string i(string file, string folder)
+		{
+			string name = Path.GetFileNameWithoutExtension(file), extension = Path.GetExtension(file);
+			string candidate = file;
+			for (int n = 1; File.Exists(candidate) || Directory.Exists(candidate); n++) candidate = Path.Combine(folder ?? "", name + " (" + n + ")" + extension);
+			return candidate;
+		}
+
+		/// <summary>Keeps downloaded data: in the file when one is named, else as the FileData output (base64).</summary>
+		public static void j(CommandArguments args, byte[] data, string file)
+		{
+			if (GD(file)) args.LD("FileData", bh(data));
+			else File.WriteAllBytes(file, data ?? new byte[0]);
+		}
+
 		public static string Uo(string format, object first, object second, object third) { return string.Format(format, first, second, third); }
 
 		/// <summary>
@@ -831,5 +847,66 @@ namespace ODataProvider
 		{
 			for (int k = 0; k < length; k++) buffer.d(data[offset + k]);
 		}
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>The reader a REST response's content is handed to, as it arrives.</summary>
+	internal interface IMetadataContentSink
+	{
+		/// <summary>The URL of the request.</summary>
+		void tD(string url);
+		/// <summary>Whether the response headers are read from the request handler.</summary>
+		void tv(bool value);
+		/// <summary>The request handler.</summary>
+		void tJ(HttpRequestHandler handler);
+		/// <summary>The charset, the content type and the OData version of the response.</summary>
+		void tn(string charset);
+		void tf(string contentType);
+		void tt(string version);
+		/// <summary>The next characters of the body.</summary>
+		void gx(char[] buffer, int offset, int count);
+		/// <summary>Whether the reader has all it wants (the rest of the transfer is stopped).</summary>
+		bool fy();
+		/// <summary>The body is complete.</summary>
+		void fo();
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>Runs a request handler with a method and keeps the body of the response.</summary>
+	internal sealed class Cr : IHeaderSink, IBodySink
+	{
+		private readonly MemoryStream body = new MemoryStream();
+
+		/// <summary>The body of the response to the request the handler holds, sent with the method.</summary>
+		public byte[] h(HttpRequestHandler handler, string method)
+		{
+			handler.SetListener(this);
+			try { handler.ExecuteMethod(StringHelper.GD(method) ? "get" : method.ToLower()); }
+			finally { handler.Reset(); }
+			return this.body.ToArray();
+		}
+
+		public void OnData(int direction, long total, int kind, byte[] data)
+		{
+			if (direction == 1) this.body.Write(data, 0, data.Length);
+		}
+
+		public void OnInfo(string text, int code, string detail) { }
+		public void OnWarning(int code, string text) { }
+		public void OnErrorMessage(int code, string text) { }
+		public void OnHeader(string name, string value) { }
+		public void OnRedirect(string url, bool[] follow) { }
+		public void OnCookie(string name, string value, string expires, string domain, string path, bool secure) { }
+		public void OnStatus(int code, string text) { }
+		public void OnResponseStatus(string version, int code, string text) { }
+		public void OnRequestStage(int stage) { }
+		public void OnCompleted(int stage) { }
+		public void OnLogLine(string line) { }
+		public void OnResponseStored(byte[] data, string text, string contentType, string extra, bool[] accept) { }
+		public void OnAuthentication(int level, string message, string kind) { }
 	}
 }

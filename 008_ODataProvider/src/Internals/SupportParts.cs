@@ -102,6 +102,8 @@ namespace ODataProvider
 			this.sink = sink;
 		}
 
+		public void s(byte[] buffer, int offset, int count) { Write(buffer, offset, count); }
+
 		public void Write(byte[] buffer, int offset, int count)
 		{
 			char[] chars = new char[decoder.GetCharCount(buffer, offset, count)];

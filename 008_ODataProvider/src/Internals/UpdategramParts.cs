@@ -300,6 +300,9 @@ namespace ODataProvider
 		/// <summary>The rows the operation pushed.</summary>
 		public ValueList<BuilderState> GetRows() { return this.rows; }
 
+		/// <summary>The item of the inputs.</summary>
+		public BuilderState Qt() { return this.input; }
+
 		/// <summary>A new item.</summary>
 		public BuilderState Qo() { return new BuilderState(); }
 

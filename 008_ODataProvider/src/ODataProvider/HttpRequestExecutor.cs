@@ -80,11 +80,11 @@ namespace ODataProvider{
 			this.reader.FeedChars(a, b, d);
 		}
 
-		public void OnProgressStatus(int a, string b)
+		public void OnStatus(int a, string b)
 		{
 		}
 
-		public void OnDataPart(string a, int b, string d)
+		public void OnInfo(string a, int b, string d)
 		{
 		}
 
@@ -92,7 +92,7 @@ namespace ODataProvider{
 		{
 		}
 
-		public void OnEndOfStream(int a)
+		public void OnCompleted(int a)
 		{
 		}
 
@@ -109,42 +109,42 @@ namespace ODataProvider{
 			}
 		}
 
-		public void OnNamedValue(int a, string b, string d)
+		public void OnAuthentication(int a, string b, string d)
 		{
 		}
 
-		public void OnFlags(string a, bool[] b)
+		public void OnRedirect(string a, bool[] b)
 		{
 		}
 
-		public void OnFileInfo(string a, string b, string d, string e, string i, bool j)
+		public void OnCookie(string a, string b, string d, string e, string i, bool j)
 		{
 		}
 
-		public void OnBinaryPayload(byte[] a, string b, string d, string e, bool[] i)
+		public void OnResponseStored(byte[] a, string b, string d, string e, bool[] i)
 		{
 		}
 
-		public void OnDelimiter(string a)
+		public void OnLogLine(string a)
 		{
 		}
 
-		public void OnResultCount(int a)
+		public void OnRequestStage(int a)
 		{
 		}
 
-		public void OnCountedValue(string a, int b, string d)
+		public void OnResponseStatus(string a, int b, string d)
 		{
 		}
 
-		public void OnChunk(int a, long b, int d, byte[] e)
+		public void OnData(int a, long b, int d, byte[] e)
 		{
 			bool flag = a == 1;
 			if (flag)
 			{
 				try
 				{
-					bool flag2 = this.buffer.s() < 2048;
+					bool flag2 = this.buffer.b() < 2048;
 					if (flag2)
 					{
 						this.buffer.b(e);

@@ -37,10 +37,10 @@ namespace ODataProvider {
         }
 
         public void SetEncoding(String charset) { this.charset = charset; }
-        public void OnStatusLine(int pos, String msg) { }
-        public void OnBeginChunk(String msg, int code, String id) { }
-        public void OnEndChunk(int pos, String msg) { }
-        public void HandleResult(int len) 
+        public void OnStatus(int pos, String msg) { }
+        public void OnInfo(String msg, int code, String id) { }
+        public void OnErrorMessage(int pos, String msg) { }
+        public void OnCompleted(int len) 
         {
             if (LastError == null)
             {
@@ -55,9 +55,9 @@ namespace ODataProvider {
             }
         }
         public void OnWarning(int pos, String msg) { }
-        public void OnTrailer(int pos, String msg, String id) { }
+        public void OnAuthentication(int pos, String msg, String id) { }
 
-        public void ParseHeader(String key, String value)
+        public void OnHeader(String key, String value)
         {
             if (TextHelper.e(key, "Content-Type"))
             {
@@ -100,13 +100,13 @@ namespace ODataProvider {
             }
         }
 
-        public void OnFlags(String it, bool[] more) { }
-        public void OnBinary(byte[] bytes, String name, String type, String origin, bool[] more) { }
-        public void OnComment(String it) { }
-        public void OnDirective(String it, String type, String prefix, String origin, String charsetName, bool isLast) { }
-        public void OnCode(int ws_ptr) { }
-        public void OnMarker(String data, int ws_ptr, String id) { }
-        public void ReadBody(int pos, long size, int se, byte[] buf)
+        public void OnRedirect(String it, bool[] more) { }
+        public void OnResponseStored(byte[] bytes, String name, String type, String origin, bool[] more) { }
+        public void OnLogLine(String it) { }
+        public void OnCookie(String it, String type, String prefix, String origin, String charsetName, bool isLast) { }
+        public void OnRequestStage(int ws_ptr) { }
+        public void OnResponseStatus(String data, int ws_ptr, String id) { }
+        public void OnData(int pos, long size, int se, byte[] buf)
         {
             // Checked on each body call, so the required header must arrive before the first body
             // data.
@@ -133,6 +133,6 @@ namespace ODataProvider {
                 catch (Exception e) { LastError = new ClientException(e); }
             }
         }
-        public void AppendText(char[] value, int start, int length) { contentSink.gx(value, start, length); }
+        public void OnCharacters(char[] value, int start, int length) { contentSink.gx(value, start, length); }
     }
 }

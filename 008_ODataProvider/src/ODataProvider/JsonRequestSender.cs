@@ -52,27 +52,27 @@ namespace ODataProvider
 			this.SendRequest(sm, sm.DL("postdata"), sm.DL("requesttype"), sm.DL("url"), null, true, false);
 		}
 
-		public void OnBeginBatch(int a, string b)
+		public void OnStatus(int a, string b)
 		{
 
 		}
 
-		public void OnBeginChangeSet(string a, int b, string c)
+		public void OnInfo(string a, int b, string c)
 		{
 
 		}
 
-		public void OnEndBatch(int a, string b)
+		public void OnWarning(int a, string b)
 		{
 
 		}
 
-		public void OnStatusCode(int a)
+		public void OnCompleted(int a)
 		{
 
 		}
 
-		public void OnError(int a, string b)
+		public void OnErrorMessage(int a, string b)
 		{
 
 		}
@@ -82,44 +82,44 @@ namespace ODataProvider
 
 		}
 
-		public void OnStatusLine(int a, string b, string c)
+		public void OnAuthentication(int a, string b, string c)
 		{
 
 		}
 
-		public void OnFlags(string a, bool[] b)
+		public void OnRedirect(string a, bool[] b)
 		{
 
 		}
 
-		public void OnEntryLink(string a, string b, string c, string d, string e, bool i)
+		public void OnCookie(string a, string b, string c, string d, string e, bool i)
 		{
 
 		}
 
-		public void OnBinaryPart(byte[] buf, string s1, string s2, string s, bool[] r)
+		public void OnResponseStored(byte[] buf, string s1, string s2, string s, bool[] r)
 		{
 
 		}
 
-		public void OnName(string a)
+		public void OnLogLine(string a)
 		{
 
 		}
 
-		public void OnCount(int a)
+		public void OnRequestStage(int a)
 		{
 
 		}
 
-		public void OnPropertyRef(string a, int b, string c)
+		public void OnResponseStatus(string a, int b, string c)
 		{
 
 		}
 
 		protected internal ByteBuffer Buffer = new ByteBuffer();
 
-		public void ProcessChunk(int a, long b, int c, byte[] d)
+		public void OnData(int a, long b, int c, byte[] d)
 		{
 
 			if ((mFilter != null) && (error == null) && (a == 1))

@@ -1691,59 +1691,59 @@ internal class OAuthClient
 /// </summary>
 internal sealed class NullRequestHandler : IHeaderSink, IBodySink {
 
-    public void OnStatusText(int code, string text)
+    public void OnStatus(int code, string text)
     {
     }
 
-    public void OnNamedEvent(string name, int code, string text)
+    public void OnInfo(string name, int code, string text)
     {
     }
 
-    public void OnCodedText(int code, string text)
+    public void OnWarning(int code, string text)
     {
     }
 
-    public void OnCode(int code)
+    public void OnCompleted(int code)
     {
     }
 
-    public void OnCodeText(int code, string text)
+    public void OnErrorMessage(int code, string text)
     {
     }
 
-    public void OnPair(string name, string value)
+    public void OnHeader(string name, string value)
     {
     }
 
-    public void OnCodeTextPair(int code, string first, string second)
+    public void OnAuthentication(int code, string first, string second)
     {
     }
 
-    public void OnFlagged(string text, bool[] flags)
+    public void OnRedirect(string text, bool[] flags)
     {
     }
 
-    public void OnRecord(string first, string second, string third, string fourth, string fifth, bool flag)
+    public void OnCookie(string first, string second, string third, string fourth, string fifth, bool flag)
     {
     }
 
-    public void OnBinary(byte[] data, string first, string second, string third, bool[] accept)
+    public void OnResponseStored(byte[] data, string first, string second, string third, bool[] accept)
     {
     }
 
-    public void OnLabel(string label)
+    public void OnLogLine(string label)
     {
     }
 
-    public void OnNumber(int number)
+    public void OnRequestStage(int number)
     {
     }
 
-    public void OnLabelCode(string label, int code, string text)
+    public void OnResponseStatus(string label, int code, string text)
     {
     }
 
-    public void OnBinaryRecord(int kind, long offset, int length, byte[] data)
+    public void OnData(int kind, long offset, int length, byte[] data)
     {
     }
 }

@@ -189,20 +189,20 @@ namespace ODataProvider{
 			}
 			return result;
 		}
-		public void OnProgress(int code, string text){}
-		public void OnWarning(string name, int code, string text){}
-		public void OnInfo(int code, string text){}
-		public void OnCode(int code){}
-		public void OnNotice(int code, string text){}
-		public void OnText(string name, string value){}
-		public void OnDetail(int code, string name, string value){}
-		public void OnFlags(string name, bool[] flags){}
-		public void OnBinary(byte[] data, string name, string value, string extra, bool[] flags){}
-		public void OnName(string name){}
-		public void OnRecord(string first, string second, string third, string fourth, string fifth, bool flag){}
-		public void OnId(int id){}
-		public void OnNamedItem(string name, int index, string value){}
-		public void OnChunk(int kind, long position, int length, byte[] data){
+		public void OnStatus(int code, string text){}
+		public void OnInfo(string name, int code, string text){}
+		public void OnWarning(int code, string text){}
+		public void OnCompleted(int code){}
+		public void OnErrorMessage(int code, string text){}
+		public void OnHeader(string name, string value){}
+		public void OnAuthentication(int code, string name, string value){}
+		public void OnRedirect(string name, bool[] flags){}
+		public void OnResponseStored(byte[] data, string name, string value, string extra, bool[] flags){}
+		public void OnLogLine(string name){}
+		public void OnCookie(string first, string second, string third, string fourth, string fifth, bool flag){}
+		public void OnRequestStage(int id){}
+		public void OnResponseStatus(string name, int index, string value){}
+		public void OnData(int kind, long position, int length, byte[] data){
 			bool flag = kind == 1;
 			if (flag){
 				try{
