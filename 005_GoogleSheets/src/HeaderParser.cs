@@ -20,19 +20,19 @@ namespace GoogleSheets
    int colon = line.IndexOf(':');
    if(colon == - 1) {
     colon = line.Length; }
-   return ByteUtils.K(line, 0, colon);}
+   return StringHelper.Substring(line, 0, colon);}
   /// <summary>
   /// Prefers ": " so the single space after the colon is not part of the value; a line starting
   /// with whitespace is returned whole as a continuation.
   /// </summary>
   internal static String ParseValue(String line) {
    if(line == null || line.Length == 0 || IsWhitespace(line[0])) {
-    return ByteUtils.cu(line, 0); }
+    return StringHelper.L(line, 0); }
    int index = line.IndexOf(": ");
    if(index != - 1) {
-    return ByteUtils.cu(line, index + 2); }
+    return StringHelper.L(line, index + 2); }
    index = line.IndexOf(':');
-   return index == - 1 ? "" : ByteUtils.cu(line, index + 1);}
+   return index == - 1 ? "" : StringHelper.L(line, index + 1);}
   public static void ParseHeadersQuietly(HeaderCollection target, String source) {
    ParseHeaders(target, source, (String[])null);}
   public static void ParseHeaders(HeaderCollection target, String source, String[] error) {
@@ -47,9 +47,9 @@ namespace GoogleSheets
      if(end == - 1) {
       int start = position;
       position = source.Length;
-      line += ByteUtils.cu(source, start);
+      line += StringHelper.L(source, start);
       break; }
-     line += ByteUtils.K(source, position, end);
+     line += StringHelper.Substring(source, position, end);
      position = end + 2;
      // A line continues only when the next line begins with space or tab; the CRLF is kept inside
      // the joined line so the fold survives.
@@ -75,10 +75,10 @@ namespace GoogleSheets
      if(error != null) {
       error[0] = "Invalid header line '"+line+"'."; }
      continue; }
-    String name = ByteUtils.K(line, 0, index ++).Trim();
+    String name = StringHelper.Substring(line, 0, index ++).Trim();
     while(index < line.Length && IsWhitespace(line[index])) {
      index ++; }
-    String value = ByteUtils.cu(line, index).Trim();
+    String value = StringHelper.L(line, index).Trim();
     // An empty name, as in ": more", passes the value to the most recently added entry instead of
     // adding a new one.
     if(name.Length == 0) {
@@ -100,10 +100,10 @@ namespace GoogleSheets
    while(position < value.Length) {
     int end = value.IndexOf("\r\n", position);
     if(end < 0) {
-     result += ByteUtils.cu(value, position);
+     result += StringHelper.L(value, position);
      position = value.Length; }
     else {
-     result += ByteUtils.K(value, position, end);
+     result += StringHelper.Substring(value, position, end);
      position = end + 2;
      // A CRLF followed by whitespace is removed outright, while one followed by other text is
      // kept, so "a\r\n b" becomes "a b".

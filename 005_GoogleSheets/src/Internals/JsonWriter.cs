@@ -174,7 +174,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Takes other values, keeping the names.</summary>
-		public void bc(ArrayList newValues) {
+		public void bc(ICollection newValues) {
 			ObjectList copy = new ObjectList();
 			if (newValues != null) copy.AddRange(newValues);
 			values = copy;

@@ -45,6 +45,12 @@ namespace GoogleSheets {
 			return new NumberFormatter(DateTime.Parse(text, CultureInfo.InvariantCulture, styles));
 		}
 
+		/// <summary>The date of a Unix time (milliseconds when inMilliseconds is set, else seconds), in UTC.</summary>
+		public static NumberFormatter m(long time, bool inMilliseconds) {
+			DateTime epoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
+			return new NumberFormatter(inMilliseconds ? epoch.AddMilliseconds(time) : epoch.AddSeconds(time));
+		}
+
 		/// <summary>The date in a format whose quoted parts are literal ('T'); a trailing Z stands for UTC; "file" gives the Windows file time.</summary>
 		public string Mv(string format) {
 			if (format == "file") return value.ToFileTime().ToString(CultureInfo.InvariantCulture);
