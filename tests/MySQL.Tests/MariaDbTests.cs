@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using SshTransport;
 using Xunit;
 
@@ -218,6 +219,56 @@ namespace MySQL.Tests
                 Assert.True(download.Next());
                 Assert.Equal(5000000, ((string)download.GetValue(0, FieldType.String)).Length);
                 download.Close();
+            }
+            finally
+            {
+                tunnelled.Close();
+            }
+        }
+
+        private static string Run(string file, string arguments)
+        {
+            var start = new System.Diagnostics.ProcessStartInfo(file, arguments) { UseShellExecute = false, RedirectStandardOutput = true };
+            using (var process = System.Diagnostics.Process.Start(start))
+            {
+                string output = process.StandardOutput.ReadToEnd();
+                process.WaitForExit();
+                Assert.Equal(0, process.ExitCode);
+                return output;
+            }
+        }
+
+        /// <summary>An ECDSA key in OpenSSH's own format, made by ssh-keygen, whose public half the SSH test account accepts.</summary>
+        private static string SshKeyFile()
+        {
+            string key = Path.Combine(Path.GetTempPath(), "dp006_ssh_ecdsa");
+            if (!File.Exists(key)) Run("ssh-keygen", "-q -t ecdsa -b 256 -N \"\" -C dp006-test -f " + key);
+            string home = Run("getent", "passwd " + SshUser).Trim().Split(':')[5];
+            string authorized = Path.Combine(home, ".ssh", "authorized_keys");
+            string publicKey = File.ReadAllText(key + ".pub").Trim();
+            if (!File.Exists(authorized) || !File.ReadAllText(authorized).Contains(publicKey))
+            {
+                Directory.CreateDirectory(Path.GetDirectoryName(authorized));
+                File.AppendAllText(authorized, publicKey + "\n");
+                Run("chown", "-R " + SshUser + " " + Path.GetDirectoryName(authorized));
+                Run("chmod", "700 " + Path.GetDirectoryName(authorized));
+                Run("chmod", "600 " + authorized);
+            }
+            return key;
+        }
+
+        [Fact]
+        public void AnSshTunnelSignsInWithAKeyFile()
+        {
+            // SSHClientCert names the key file (no SSH password): the key-file reader reads it and the session signs the public-key sign-in with it.
+            MySqlClientConnection tunnelled = new MySqlClientConnection(new SettingsHandle(), Host, Port, Database, User, Password, true, Host, SshPort, SshUser, null, null);
+            tunnelled.SetOption("UseSSH", "true");
+            tunnelled.SetOption("SSHClientCertType", "PEMKEY_FILE");
+            tunnelled.SetOption("SSHClientCert", SshKeyFile());
+            tunnelled.ApplyConnectionSettings();
+            try
+            {
+                Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via ssh key', 1)", 1, tunnelled).S());
             }
             finally
             {

@@ -98,6 +98,7 @@ namespace SshTransport
 		public static string U(string value, int start) { return value.Substring(start); }
 		public static bool E(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool EqualsIgnoreCase(string a, string b) { return E(a, b); }
+		public static bool Matches(string a, string b) { return E(a, b); }
 	}
 
 	/// <summary>
@@ -120,10 +121,19 @@ namespace SshTransport
 		}
 	}
 
-	internal static class CryptoWrapException
+	/// <summary>An error of the key and certificate layer, with its code (271 bad store data, 272 not found, 702 not available).</summary>
+	internal class CryptoWrapException : Exception
 	{
+		public readonly int Code;
+
+		public CryptoWrapException(string message) : this(null, 271, message) { }
+		public CryptoWrapException(int code, string message) : this(null, code, message) { }
+		public CryptoWrapException(Exception inner) : this(inner, 271, GetMessage(inner)) { }
+		public CryptoWrapException(Exception inner, int code, string message) : base(message, inner) { Code = code; }
+
 		/// <summary>Message of an exception, as shown in logs and errors.</summary>
 		public static string T(Exception ex) { return ex == null ? "" : ex.Message; }
+		public static string GetMessage(Exception ex) { return T(ex); }
 	}
 
 	/// <summary>Log levels passed to ILogger.Log.</summary>
@@ -233,7 +243,7 @@ namespace SshTransport
 		public const int Int32 = 11;
 	}
 
-	/// <summary>Certificate store types of the SSL and SSH client-certificate settings.</summary>
+	/// <summary>Certificate store types of the SSL and SSH client-certificate settings, numbered as the key-file reader (CertificateStore) reads them.</summary>
 	internal static class CertStoreType
 	{
 		public const int User = 0;
@@ -248,9 +258,9 @@ namespace SshTransport
 		public const int PublicKeyBlob = 9;
 		public const int SshPublicKeyBlob = 10;
 		public const int P7bFile = 11;
-		public const int SshPublicKeyFile = 12;
-		public const int PpkFile = 13;
-		public const int XmlFile = 14;
-		public const int XmlBlob = 15;
+		public const int SshPublicKeyFile = 13;
+		public const int PpkFile = 14;
+		public const int XmlFile = 16;
+		public const int XmlBlob = 17;
 	}
 }

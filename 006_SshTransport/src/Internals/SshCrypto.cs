@@ -128,7 +128,11 @@ namespace SshTransport
 					return dsa.SignData(data);
 				}
 			}
-			// Keys are read here without their private part (HostKey.rT), so no curve key signs.
+			if (keyParameters is EcdsaKey && ((EcdsaKey)keyParameters).u != null && !CurveHelper.aS((EcdsaKey)keyParameters))
+			{
+				return CurveHelper.Sign((EcdsaKey)keyParameters, data);
+			}
+			// A host key read from a blob has no private part (HostKey.rT), and Ed25519 store keys are not read.
 			throw new KeyOperationException("The key has no private part.");
 		}
 	}

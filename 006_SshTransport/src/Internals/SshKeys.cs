@@ -1,5 +1,6 @@
 using System;
 using System.Security.Cryptography;
+using System.Text;
 using Org.BouncyCastle.Asn1.X9;
 using Org.BouncyCastle.Crypto;
 using Org.BouncyCastle.Crypto.Agreement;
@@ -35,6 +36,10 @@ namespace SshTransport
 		public int K() { return value.Abs().BitLength; }
 
 		public string tI(int radix) { return value.ToString(radix); }
+
+		public string ToRadixString(int radix) { return tI(radix); }
+
+		internal BigInteger Value { get { return value; } }
 
 		public BigNumber w(BigNumber exponent, BigNumber modulus) { return new BigNumber(value.ModPow(exponent.value, modulus.value)); }
 	}
@@ -223,6 +228,17 @@ namespace SshTransport
 			return BigIntegers.AsUnsignedByteArray(agreement.GetFieldSize(), agreement.CalculateAgreement(Point(peer)));
 		}
 
+		/// <summary>Signs the data with the key's private scalar: r || s, each a coordinate long (deterministic k, RFC 6979).</summary>
+		public static byte[] Sign(EcdsaKey key, byte[] data)
+		{
+			int size = G(key.U);
+			HashAlgorithm hash = key.U == 0 ? (HashAlgorithm)SHA256.Create() : key.U == 1 ? (HashAlgorithm)SHA384.Create() : SHA512.Create();
+			ECDsaSigner signer = new ECDsaSigner(new HMacDsaKCalculator(key.U == 0 ? (IDigest)new Org.BouncyCastle.Crypto.Digests.Sha256Digest() : key.U == 1 ? new Org.BouncyCastle.Crypto.Digests.Sha384Digest() : new Org.BouncyCastle.Crypto.Digests.Sha512Digest()));
+			signer.Init(true, new ECPrivateKeyParameters(new BigInteger(1, key.u), Domain(key.U)));
+			BigInteger[] rs = signer.GenerateSignature(hash.ComputeHash(data));
+			return Arrays.Concatenate(BigIntegers.AsUnsignedByteArray(size, rs[0]), BigIntegers.AsUnsignedByteArray(size, rs[1]));
+		}
+
 		/// <summary>Checks an ECDSA signature (r || s, each a coordinate long) over the data.</summary>
 		public static bool Verify(EcdsaKey key, byte[] signature, byte[] data)
 		{
@@ -286,9 +302,10 @@ namespace SshTransport
 
 	/// <summary>
 	/// A key or certificate of the SSH layer: a public key blob (store type 10, the server's host
-	/// key) or an X.509 certificate (the x509v3 host keys). rY gives the key type (1 RSA, 2 DSA,
-	/// 3 ECDSA, 4 Ed25519), rD the public key, rT the private key (none: keys are only read from
-	/// blobs here), f the fingerprint, z and rr the subject and issuer.
+	/// key), an X.509 certificate (the x509v3 host keys) or the client's key from a key store
+	/// (SSHClientCert). rY gives the key type (1 RSA, 2 DSA, 3 ECDSA, 4 Ed25519), rD the public key,
+	/// rT the private key (a store's key only), rU whether there is one, f the fingerprint, z and
+	/// rr the subject and issuer.
 	/// </summary>
 	internal class HostKey
 	{
@@ -298,6 +315,7 @@ namespace SshTransport
 		private readonly string subject = "";
 		private readonly string issuer = "";
 		private readonly byte[] encoded;
+		private readonly IPublicKey privateKey;
 
 		/// <summary>An X.509 certificate in DER.</summary>
 		public HostKey(byte[] certificate)
@@ -317,15 +335,74 @@ namespace SshTransport
 			publicKey = ReadBlob(blob, out keyType);
 		}
 
-		/// <summary>A key from a store: type 10 is an SSH public key blob.</summary>
+		/// <summary>
+		/// A key from a store: type 10 is an SSH public key blob; the others are read by the key-file
+		/// reader (CertificateStore: PEM, OpenSSH, PuTTY, XML keys), which is handed a file's bytes
+		/// Base64-wrapped (its file formats 6, 8, 13, 14, 16) and a blob as it stands.
+		/// </summary>
 		public HostKey(int storeType, byte[] store, string password, string subjectName)
 		{
-			if (storeType != CertStoreType.SshPublicKeyBlob)
+			if (storeType == CertStoreType.SshPublicKeyBlob)
 			{
-				throw new SshException(1032, "Certificate store type " + storeType + " is not supported for SSH keys.");
+				blob = store;
+				publicKey = ReadBlob(blob, out keyType);
+				return;
 			}
-			blob = store;
-			publicKey = ReadBlob(blob, out keyType);
+			if (storeType == CertStoreType.PemKeyFile || storeType == CertStoreType.PublicKeyFile || storeType == CertStoreType.SshPublicKeyFile || storeType == CertStoreType.PpkFile || storeType == CertStoreType.XmlFile)
+			{
+				store = Encoding.ASCII.GetBytes(Convert.ToBase64String(store));
+			}
+			ICertificateStore keyStore = new CertificateStore();
+			keyStore.Load(storeType, store, password);
+			keyType = keyStore.GetKeyAlgorithm();
+			subjectName = string.IsNullOrEmpty(subjectName) ? "*" : subjectName;
+			privateKey = keyStore.GetPublicKey(subjectName, password);
+			ICertificateContext publicPart = keyStore.GetCertificateContext(subjectName, null);
+			if (publicPart is RsaPublicKeyParameters)
+			{
+				var rsa = ((RsaPublicKeyParameters)publicPart).Key;
+				publicKey = new RsaPublicKeyMaterial { Modulus = new BigNumber(rsa.Modulus), Exponent = new BigNumber(rsa.Exponent) };
+			}
+			else if (publicPart is DsaPublicKeyParameters)
+			{
+				var dsa = ((DsaPublicKeyParameters)publicPart).Key;
+				publicKey = new DsaPublicKeyMaterial { Domain = Domain(dsa.Parameters), Y = new BigNumber(dsa.Y) };
+			}
+			else if (publicPart is EcPublicKeyParameters)
+			{
+				var q = ((EcPublicKeyParameters)publicPart).Key.Q.Normalize();
+				int curve = CurveIndex(((EcPublicKeyParameters)publicPart).Key.Parameters.Curve.FieldSize);
+				publicKey = new EcPublicKeyMaterial { Curve = curve, X = BigIntegers.AsUnsignedByteArray(CurveHelper.G(curve), q.AffineXCoord.ToBigInteger()), Y = BigIntegers.AsUnsignedByteArray(CurveHelper.G(curve), q.AffineYCoord.ToBigInteger()) };
+			}
+		}
+
+		private static DsaParameters Domain(Org.BouncyCastle.Crypto.Parameters.DsaParameters domain)
+		{
+			return new DsaParameters { P = new BigNumber(domain.P), Q = new BigNumber(domain.Q), G = new BigNumber(domain.G) };
+		}
+
+		private static int CurveIndex(int fieldSize) { return fieldSize <= 256 ? 0 : fieldSize <= 384 ? 1 : 2; }
+
+		/// <summary>The SSH key material of the store's private key (null for a public key).</summary>
+		private object PrivateMaterial()
+		{
+			if (privateKey is RsaPrivateKeyParameters)
+			{
+				var rsa = ((RsaPrivateKeyParameters)privateKey).Key;
+				return new RsaPrivateKeyMaterial { Modulus = new BigNumber(rsa.Modulus), PrivateExponent = new BigNumber(rsa.Exponent), PublicExponent = new BigNumber(rsa.PublicExponent), P = new BigNumber(rsa.P), Q = new BigNumber(rsa.Q), DP = new BigNumber(rsa.DP), DQ = new BigNumber(rsa.DQ), InverseQ = new BigNumber(rsa.QInv) };
+			}
+			if (privateKey is DsaPrivateKeyParameters)
+			{
+				var dsa = ((DsaPrivateKeyParameters)privateKey).Key;
+				return new DsaKeyMaterial { X = new BigNumber(dsa.X), Domain = Domain(dsa.Parameters) };
+			}
+			if (privateKey is EcPrivateKeyParameters)
+			{
+				var ec = ((EcPrivateKeyParameters)privateKey).Key;
+				int curve = CurveIndex(ec.Parameters.Curve.FieldSize);
+				return new EcKeyMaterial { Curve = curve, D = BigIntegers.AsUnsignedByteArray(CurveHelper.G(curve), ec.D) };
+			}
+			return null;
 		}
 
 		private static nKg ReadBlob(byte[] data, out int type)
@@ -377,8 +454,8 @@ namespace SshTransport
 
 		public int rY() { return keyType; }
 		public nKg rD() { return publicKey; }
-		public object rT() { return null; }
-		public bool rU() { return false; }
+		public object rT() { return PrivateMaterial(); }
+		public bool rU() { return privateKey != null; }
 		public bool re() { return encoded == null; }
 		public IntPtr rK() { return IntPtr.Zero; }
 		public string z() { return subject; }
