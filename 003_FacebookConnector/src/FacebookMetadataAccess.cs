@@ -12,25 +12,25 @@ namespace FacebookConnector {
 		/// on its first request and never rebuilt, so configuration read while building it is fixed
 		/// for the life of the process.
 		/// </summary>
-		private static ItemList<ColumnInfo> catalogsMetadata = null;
-		private static ItemList<ColumnInfo> schemasMetadata = null;
-		private static ItemList<ColumnInfo> tablesViewsMetadata = null;
-		private static ItemList<ColumnInfo> tablesMetadata = null;
-		private static ItemList<ColumnInfo> viewsMetadata = null;
-		private static ItemList<ColumnInfo> tableColumnsMetadata = null;
-		private static ItemList<ColumnInfo> viewColumnsMetadata = null;
-		private static ItemList<ColumnInfo> proceduresMetadata = null;
-		private static ItemList<ColumnInfo> procedureParametersMetadata = null;
-		private static ItemList<ColumnInfo> keyColumnsMetadata = null;
-		private static ItemList<ColumnInfo> foreignKeysMetadata = null;
-		private static ItemList<ColumnInfo> connectionPropsMetadata = null;
-		private static ItemList<ColumnInfo> sqlInfoMetadata = null;
-		private static ItemList<ColumnInfo> queryStatsMetadata = null;
-		private static ItemList<ColumnInfo> syncStatusMetadata = null;
-		private static ItemList<ColumnInfo> identityMetadata = null;
-		private static ItemList<ColumnInfo> indexesMetadata = null;
-		private static ItemList<ColumnInfo> optionsMetadata = null;
-		private static ItemList<ColumnInfo> informationMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> catalogsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> schemasMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> tablesViewsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> tablesMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> viewsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> tableColumnsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> viewColumnsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> proceduresMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> procedureParametersMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> keyColumnsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> foreignKeysMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> connectionPropsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> sqlInfoMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> queryStatsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> syncStatusMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> identityMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> indexesMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> optionsMetadata = null;
+		private static ItemList<EvdeFen.Sql.ColumnInfo> informationMetadata = null;
 		/// <summary>
 		/// Maps each lower-cased sys_tablesviews column name to its position. It is built only
 		/// inside GetTablesViewsMetadata, and ListTablesViews sizes and fills its rows from it.
@@ -108,7 +108,7 @@ namespace FacebookConnector {
 		/// sys_connection_properties give the same layout. Any other name throws a FilterException
 		/// naming the table. Catalog and schema are not consulted.
 		/// </summary>
-		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) {
+		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			ColumnMetadata metadata;
 			bool skip = !Strings.xh("sys_catalogs", table);
 			if (!skip) {
@@ -210,7 +210,7 @@ namespace FacebookConnector {
 					}
 				}
 			}
-			ColumnInfo[] colInfo = metadata.F();
+			EvdeFen.Sql.ColumnInfo[] colInfo = metadata.F();
 			return colInfo;
 		}
 		/// <summary>
@@ -233,7 +233,7 @@ namespace FacebookConnector {
 			// tablesViewsColumnIndex, exist before the listing code below reads them.
 			skip = (table == null || Strings.vN(table.GetName()));
 			if (!skip) {
-				ColumnInfo[] colInfo = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
+				EvdeFen.Sql.ColumnInfo[] colInfo = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
 				skip = Strings.vN(sqlQueryStatement.GetTableName());
 				if (!skip) {
 					// Metadata is keyed by the lower-cased table name, as the statement gives it,
@@ -855,7 +855,7 @@ namespace FacebookConnector {
 					requestOptions.V = true;
 				}
 				try {
-					ColumnInfo[] array = this.connection.u(catalogName, schemaName, tableName, requestOptions);
+					EvdeFen.Sql.ColumnInfo[] array = this.connection.u(catalogName, schemaName, tableName, requestOptions);
 					columns = new ColumnMetadata(array);
 				}
 				catch (Exception ex) {
@@ -980,7 +980,7 @@ namespace FacebookConnector {
 		private ItemList<ResultRow> ListPrimaryKeys(String catalogName, String schemaName, String tableName) {
 			ColumnMetadata allColumns = this.connection.x(catalogName, schemaName, tableName);
 			ColumnMetadata keyColumns = new ColumnMetadata();
-			ColumnInfo[] list = allColumns.F();
+			EvdeFen.Sql.ColumnInfo[] list = allColumns.F();
 			for (int index = 0; index < list.Length; index++) { 
 				var columnInfo = list[index];
 				if (columnInfo.GetIsKey()) {
@@ -1154,7 +1154,7 @@ namespace FacebookConnector {
 		private ColumnMetadata GetCatalogsMetadata() {
 			lock (syncRoot) {
 				if (catalogsMetadata == null) {
-					catalogsMetadata = new ItemList<ColumnInfo>();
+					catalogsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					catalogsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					FacebookMetadataAccess.EnsureCustomCatalogSpecs();
@@ -1165,18 +1165,18 @@ namespace FacebookConnector {
 					}
 				}
 			}
-			return new ColumnMetadata(catalogsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(catalogsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetSchemasMetadata() {
 			lock (syncRoot) {
 				if (schemasMetadata == null) {
-					schemasMetadata = new ItemList<ColumnInfo>();
+					schemasMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					schemasMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					schemasMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(schemasMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(schemasMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		/// <summary>
 		/// Building this layout also sets customTablesViewsSpecs and tablesViewsColumnIndex.
@@ -1185,7 +1185,7 @@ namespace FacebookConnector {
 		private ColumnMetadata GetTablesViewsMetadata() {
 			lock (syncRoot) {
 				if (tablesViewsMetadata == null) {
-					tablesViewsMetadata = new ItemList<ColumnInfo>();
+					tablesViewsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					tablesViewsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					tablesViewsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1207,12 +1207,12 @@ namespace FacebookConnector {
 					}
 				}
 			}
-			return new ColumnMetadata(tablesViewsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(tablesViewsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetTablesMetadata() {
 			lock (syncRoot) {
 				if (tablesMetadata == null) {
-					tablesMetadata = new ItemList<ColumnInfo>();
+					tablesMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					tablesMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					tablesMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1229,12 +1229,12 @@ namespace FacebookConnector {
 					}
 				}
 			}
-			return new ColumnMetadata(tablesMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(tablesMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetViewsMetadata() {
 			lock (syncRoot) {
 				if (viewsMetadata == null) {
-					viewsMetadata = new ItemList<ColumnInfo>();
+					viewsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					viewsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					viewsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1250,12 +1250,12 @@ namespace FacebookConnector {
 					}
 				}
 			}
-			return new ColumnMetadata(viewsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(viewsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetInformationMetadata() {
 			lock (syncRoot) {
 				if (informationMetadata == null) {
-					informationMetadata = new ItemList<ColumnInfo>();
+					informationMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					informationMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					informationMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1269,7 +1269,7 @@ namespace FacebookConnector {
 					informationMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(informationMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(informationMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		/// <summary>
 		/// The layout is shared with sys_viewcolumns through AddColumnListColumns. Only the custom
@@ -1278,28 +1278,28 @@ namespace FacebookConnector {
 		private ColumnMetadata GetTableColumnsMetadata() {
 			lock (syncRoot) {
 				if (tableColumnsMetadata == null) {
-					tableColumnsMetadata = new ItemList<ColumnInfo>();
+					tableColumnsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					FacebookMetadataAccess.EnsureCustomTableColumnSpecs();
 					FacebookMetadataAccess.AddColumnListColumns(tableColumnsMetadata, "EvdeFen", "Facebook", "sys_tablecolumns", FacebookMetadataAccess.customTableColumnSpecs);
 				}
 			}
-			return new ColumnMetadata(tableColumnsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(tableColumnsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetViewColumnsMetadata() {
 			lock (syncRoot) {
 				if (viewColumnsMetadata == null) {
-					viewColumnsMetadata = new ItemList<ColumnInfo>();
+					viewColumnsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					FacebookMetadataAccess.EnsureCustomViewColumnSpecs();
 					FacebookMetadataAccess.AddColumnListColumns(viewColumnsMetadata, "EvdeFen", "Facebook", "sys_viewcolumns", FacebookMetadataAccess.customViewColumnSpecs);
 				}
 			}
-			return new ColumnMetadata(viewColumnsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(viewColumnsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		/// <summary>
 		/// Adds the fixed sys_tablecolumns and sys_viewcolumns layout in the order shown, then
 		/// IsPseudoColumn, then the custom columns. Custom column ordinals start at 19.
 		/// </summary>
-		private static void AddColumnListColumns(ItemList<ColumnInfo> list, string catalog, string schema, string table, ItemList<CustomColumnSpec> customColumns) {
+		private static void AddColumnListColumns(ItemList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, ItemList<CustomColumnSpec> customColumns) {
 			int ordinal = 0;
 			list.Add(ColumnDefinitionFactory.p(catalog, schema, table, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			list.Add(ColumnDefinitionFactory.p(catalog, schema, table, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1333,7 +1333,7 @@ namespace FacebookConnector {
 		private ColumnMetadata GetIdentityMetadata() {
 			lock (syncRoot) {
 				if (identityMetadata == null) {
-					identityMetadata = new ItemList<ColumnInfo>();
+					identityMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					identityMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					identityMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1341,12 +1341,12 @@ namespace FacebookConnector {
 					identityMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(identityMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(identityMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetIndexesMetadata() {
 			lock (syncRoot) {
 				if (indexesMetadata == null) {
-					indexesMetadata = new ItemList<ColumnInfo>();
+					indexesMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					indexesMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					indexesMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1360,12 +1360,12 @@ namespace FacebookConnector {
 					indexesMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(indexesMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(indexesMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetProceduresMetadata() {
 			lock (syncRoot) {
 				if (proceduresMetadata == null) {
-					proceduresMetadata = new ItemList<ColumnInfo>();
+					proceduresMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					proceduresMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					proceduresMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1374,12 +1374,12 @@ namespace FacebookConnector {
 					proceduresMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(proceduresMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(proceduresMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetProcedureParametersMetadata() {
 			lock (syncRoot) {
 				if (procedureParametersMetadata == null) {
-					procedureParametersMetadata = new ItemList<ColumnInfo>();
+					procedureParametersMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					procedureParametersMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					procedureParametersMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1398,12 +1398,12 @@ namespace FacebookConnector {
 					procedureParametersMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(procedureParametersMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(procedureParametersMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetKeyColumnsMetadata() {
 			lock (syncRoot) {
 				if (keyColumnsMetadata == null) {
-					keyColumnsMetadata = new ItemList<ColumnInfo>();
+					keyColumnsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					keyColumnsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					keyColumnsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1419,12 +1419,12 @@ namespace FacebookConnector {
 					keyColumnsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(keyColumnsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(keyColumnsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetForeignKeysMetadata() {
 			lock (syncRoot) {
 				if (foreignKeysMetadata == null) {
-					foreignKeysMetadata = new ItemList<ColumnInfo>();
+					foreignKeysMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					foreignKeysMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					foreignKeysMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1440,12 +1440,12 @@ namespace FacebookConnector {
 					foreignKeysMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(foreignKeysMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(foreignKeysMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetConnectionPropsMetadata() {
 			lock (syncRoot) {
 				if (connectionPropsMetadata == null) {
-					connectionPropsMetadata = new ItemList<ColumnInfo>();
+					connectionPropsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					connectionPropsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					connectionPropsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1459,23 +1459,23 @@ namespace FacebookConnector {
 					connectionPropsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(connectionPropsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(connectionPropsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetSqlInfoMetadata() {
 			lock (syncRoot) {
 				if (sqlInfoMetadata == null) {
-					sqlInfoMetadata = new ItemList<ColumnInfo>();
+					sqlInfoMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					sqlInfoMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					sqlInfoMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(sqlInfoMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(sqlInfoMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetQueryStatsMetadata() {
 			lock (syncRoot) {
 				if (queryStatsMetadata == null) {
-					queryStatsMetadata = new ItemList<ColumnInfo>();
+					queryStatsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					// Only Id passes true in the eighth argument position in this layout.
 					// IsRunning and AffectedRows pass false in the ninth.
@@ -1486,12 +1486,12 @@ namespace FacebookConnector {
 					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(queryStatsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(queryStatsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetSyncStatusMetadata() {
 			lock (syncRoot) {
 				if (syncStatusMetadata == null) {
-					syncStatusMetadata = new ItemList<ColumnInfo>();
+					syncStatusMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					syncStatusMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					syncStatusMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1505,18 +1505,18 @@ namespace FacebookConnector {
 					syncStatusMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(syncStatusMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(syncStatusMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		private ColumnMetadata GetOptionsMetadata() {
 			lock (syncRoot) {
 				if (optionsMetadata == null) {
-					optionsMetadata = new ItemList<ColumnInfo>();
+					optionsMetadata = new ItemList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					optionsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					optionsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new ColumnMetadata(optionsMetadata.x(typeof(ColumnInfo)));
+			return new ColumnMetadata(optionsMetadata.x(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 		/// <summary>
 		/// Returns the name of the first key column of the table. It returns an empty string for a
@@ -1527,8 +1527,8 @@ namespace FacebookConnector {
 			String empty = "";
 			try {
 				if (sqlTable != null) {
-					ColumnInfo[] columns = dataConnection.GetColumns(sqlTable.GetCatalog(), sqlTable.GetSchema(), sqlTable.GetName());
-					foreach (ColumnInfo columnInfo in columns) {
+					EvdeFen.Sql.ColumnInfo[] columns = dataConnection.GetColumns(sqlTable.GetCatalog(), sqlTable.GetSchema(), sqlTable.GetName());
+					foreach (EvdeFen.Sql.ColumnInfo columnInfo in columns) {
 						if (columnInfo.GetIsKey()) {
 							empty = columnInfo.GetColumnName();
 							break;
@@ -1597,7 +1597,7 @@ namespace FacebookConnector {
 			}
 			return rows;
 		}
-		private static ItemList<ResultRow> CreatePrimaryKeyRows(ColumnInfo[] list) {
+		private static ItemList<ResultRow> CreatePrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] list) {
 			var rows = new ItemList<ResultRow>();
 			foreach (var columnInformation in list) {
 				var row = RowFactory.q();

@@ -256,6 +256,12 @@ namespace FacebookConnector
 			return text.Length;
 		}
 
+		/// <summary>Empties the text.</summary>
+		public void Clear()
+		{
+			text.Length = 0;
+		}
+
 		public override string ToString()
 		{
 			return text.ToString();

@@ -144,9 +144,14 @@ namespace FacebookConnector
 			row = new IResultRow(this);
 		}
 
+		/// <summary>A row over the values of another; with copy, its values are taken into this row.</summary>
 		public IResultRowSource(IResultRow row, bool copy)
 		{
 			this.row = row;
+			if (copy)
+			{
+				new IResultRow(this).H(row.S());
+			}
 		}
 
 		public IResultRow F()
@@ -167,6 +172,11 @@ namespace FacebookConnector
 		public IResultRow(ResultRow values)
 		{
 			this.values = values;
+		}
+
+		/// <summary>A row made of the values at the places a column map gives (the prefix names no row here).</summary>
+		public IResultRow(string prefix, RowSourceOptions options) : this(options.ToRow())
+		{
 		}
 
 		public string k(string name)

@@ -109,7 +109,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Names of the engine's type codes, as operations send them (FieldType#).</summary>
-	internal static class ColumnDefinitionFactory
+	internal static partial class ColumnDefinitionFactory
 	{
 		/// <summary>The type code of a type name of the schema files (W).</summary>
 		public static int W(string typeName)

@@ -62,8 +62,14 @@ namespace FacebookConnector
 		private bool join;
 		private readonly List<INextPageWatcher> watchers = new List<INextPageWatcher>();
 
-		public PagedResultSet(SqlStatement select, IConnectionContext connection, AdoStatement statement) : this(null, select, connection, statement)
+		public PagedResultSet(SqlStatement select, IConnectionContext connection, AdoStatement statement) : this((ResultList<IParameterBag>)null, select, connection, statement)
 		{
+		}
+
+		/// <summary>The rows of a metadata table.</summary>
+		public PagedResultSet(ItemList<ResultRow> rows, SqlStatement select, IConnectionContext connection, AdoStatement statement) : this(new ResultList<IParameterBag>(), select, connection, statement)
+		{
+			this.rows.AddRange(rows);
 		}
 
 		public PagedResultSet(ResultList<IParameterBag> rows, SqlStatement select, IConnectionContext connection, AdoStatement statement)
@@ -197,6 +203,15 @@ namespace FacebookConnector
 		private readonly FormulaBuilder builder;
 		private readonly string table;
 		private readonly SqlParserCache<string, ColumnMetadata> columnMap;
+
+		/// <summary>The visitor over a column map the caller keeps by table name.</summary>
+		public MetadataVisitor(ConnectionSession connection, FormulaBuilder builder, string catalog, string schema, string table, CountingMap<string, ColumnMetadata> columnMap) : this(connection, builder, catalog, schema, table, new SqlParserCache<string, ColumnMetadata>())
+		{
+			foreach (KeyValuePair<string, ColumnMetadata> entry in columnMap)
+			{
+				this.columnMap.Set(entry.Key, entry.Value);
+			}
+		}
 
 		public MetadataVisitor(ConnectionSession connection, FormulaBuilder builder, string catalog, string schema, string table, SqlParserCache<string, ColumnMetadata> columnMap)
 		{

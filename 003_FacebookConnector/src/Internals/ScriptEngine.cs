@@ -92,7 +92,7 @@ namespace FacebookConnector
 	/// <summary>A new row (q).</summary>
 	internal static class RowFactory
 	{
-		public static IParameterBag q()
+		public static ResultRow q()
 		{
 			return new IResultRowSource();
 		}
@@ -101,6 +101,12 @@ namespace FacebookConnector
 	/// <summary>The words of a statement (l).</summary>
 	internal static class SqlHelper
 	{
+		/// <summary>Whether an expression is a parameter placeholder (k).</summary>
+		public static bool k(SqlExpression expression)
+		{
+			return expression is SqlValueExpression && ((SqlValueExpression)expression).IsParameter();
+		}
+
 		public static string[] l(SqlTokenizer tokenizer)
 		{
 			List<string> words = new List<string>();
@@ -139,6 +145,14 @@ namespace FacebookConnector
 		public string BatchId;
 		public ResultList<IParameterBag> Rows;
 		public int Affected;
+		/// <summary>The statement of the batch, where the caller records it.</summary>
+		public SqlParser Parser;
+
+		/// <summary>The table (q), the rows (l), the batch id (d), the statement (C).</summary>
+		public SqlTable q() { return Table; }
+		public ResultList<IParameterBag> l() { return Rows; }
+		public string d() { return BatchId; }
+		public SqlParser C() { return Parser; }
 
 		public void N(SqlTable table, string batchId, ResultList<IParameterBag> rows, int affected)
 		{
@@ -150,8 +164,21 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Tables by name (ConnectionSession.y).</summary>
-	internal sealed class TableInfoList : ResultList<TableInfo>
+	internal sealed class TableInfoList : MetadataList<TableInfo>
 	{
+		/// <summary>The table at a place (T).</summary>
+		public TableInfo T(int index) { return this[index]; }
+
+		/// <summary>Sorts the tables by catalog, schema and name (W).</summary>
+		public void W()
+		{
+			Sort((a, b) =>
+			{
+				int c = string.Compare(a.GetCatalogName(), b.GetCatalogName(), StringComparison.OrdinalIgnoreCase);
+				c = c != 0 ? c : string.Compare(a.GetSchemaName(), b.GetSchemaName(), StringComparison.OrdinalIgnoreCase);
+				return c != 0 ? c : string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase);
+			});
+		}
 	}
 
 	/// <summary>How a query is paged: L by the client (one request per page read ahead), H by the server.</summary>

@@ -82,7 +82,9 @@ namespace FacebookConnector
 	internal sealed class ConnectionPropertyTable
 	{
 		internal static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
-		internal readonly System.Collections.Generic.List<string[]> Rows = new System.Collections.Generic.List<string[]>();
+		/// <summary>The column names a record is added under (b).</summary>
+		internal static readonly string[] b = Columns;
+		private readonly ItemList<ResultRow> rows = new ItemList<ResultRow>();
 
 		public ConnectionPropertyTable(string[] records)
 		{
@@ -90,8 +92,32 @@ namespace FacebookConnector
 			{
 				string[] record = new string[Columns.Length];
 				Array.Copy(records, i, record, 0, Columns.Length);
-				Rows.Add(record);
+				F(record, Columns);
 			}
+		}
+
+		/// <summary>The number of rows (x), the row at a place (k), the rows (I).</summary>
+		public int x() { return rows.Count; }
+		public ResultRow k(int index) { return rows[index]; }
+		public ItemList<ResultRow> I() { return rows; }
+
+		/// <summary>Adds a row of values under the names given, in order (F).</summary>
+		public void F(string[] values, string[] names)
+		{
+			ResultRow row = RowFactory.q();
+			for (int i = 0; i < names.Length && i < values.Length; i++)
+			{
+				row.hQ(names[i], values[i]);
+			}
+			rows.Add(row);
+		}
+
+		/// <summary>Sorts the rows by property name (W); rows of one name keep their order.</summary>
+		public void W()
+		{
+			ResultRow[] sorted = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.OrderBy(rows, r => r.wf("Name"), StringComparer.OrdinalIgnoreCase));
+			rows.Clear();
+			rows.AddRange(sorted);
 		}
 	}
 

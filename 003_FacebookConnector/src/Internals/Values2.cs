@@ -118,13 +118,44 @@ namespace FacebookConnector
 	/// code, j the table, pf whether it is read-only, C the position of a name, M whether a name
 	/// is a column, mR an extra setting of a column (by name or position).
 	/// </summary>
-	internal sealed class ColumnMetadata
+	internal sealed class ColumnMetadata : PseudoColumnChecker
 	{
-		private readonly EngineColumn[] columns;
+		private EngineColumn[] columns;
+
+		public ColumnMetadata() : this(null)
+		{
+		}
 
 		public ColumnMetadata(EngineColumn[] columns)
 		{
 			this.columns = columns ?? new EngineColumn[0];
+		}
+
+		/// <summary>The columns (F).</summary>
+		public EngineColumn[] F()
+		{
+			return columns;
+		}
+
+		/// <summary>Adds a column at the end (j).</summary>
+		public void j(EngineColumn column)
+		{
+			EngineColumn[] grown = new EngineColumn[columns.Length + 1];
+			Array.Copy(columns, grown, columns.Length);
+			grown[columns.Length] = column;
+			columns = grown;
+		}
+
+		/// <summary>Keeps the columns whose SchemaName, TableName or ColumnName fits a value (C, mode 5: a LIKE pattern).</summary>
+		public void C(int mode, string pattern, string field)
+		{
+			columns = Array.FindAll(columns, c => MetadataFilter.Matches(MetadataFilter.FieldOf(c, field), mode, pattern));
+		}
+
+		/// <summary>Whether the column at a place is a key (pL).</summary>
+		public bool pL(int index)
+		{
+			return columns[index].GetIsKey();
 		}
 
 		public EngineColumn E(int index)
