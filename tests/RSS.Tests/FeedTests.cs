@@ -68,6 +68,28 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void FtpFeedIsReadThroughTheFtpSessionAndAWrongPasswordFailsTheRead()
+        {
+            using (LocalFtpServer server = new LocalFtpServer("reader", "secret"))
+            {
+                using (RSSConnection connection = Open("timeout=30;uri=ftp://reader:secret@127.0.0.1:" + server.Port + "/feeds/news.rss;format=RSS"))
+                {
+                    DataTable data = ReadFirstView(connection);
+                    Assert.Equal(2, data.Rows.Count);
+                    Assert.Equal("Second story", data.Rows[1]["title"]);
+                }
+                Assert.Contains("CWD /feeds", server.Commands);
+                Assert.Contains("RETR news.rss", server.Commands);
+
+                using (RSSConnection connection = Open("timeout=30;uri=ftp://127.0.0.1:" + server.Port + "/feeds/news.rss;user=reader;password=wrong;format=RSS"))
+                {
+                    Exception error = Assert.ThrowsAny<Exception>(() => connection.GetSchema("TABLES", null));
+                    Assert.Contains("530", error.Message);
+                }
+            }
+        }
+
+        [Fact]
         public void AtomFeedIsOneViewWhoseEntriesAreRows()
         {
             using (LocalFeedServer server = new LocalFeedServer())

@@ -302,19 +302,74 @@ namespace RssDataProvider
     }
 
     /// <summary>
-    /// The cloud sources (ftp, ftps, gdrive, box, sp, s3, dropbox): outside servers that this
-    /// build does not reach; a request for one fails.
+    /// The cloud sources (ftp, ftps, gdrive, box, sp, s3, dropbox): ftp and ftps are read through
+    /// FtpSession; the other services are outside servers that this build does not reach.
     /// </summary>
     internal class CloudSource
     {
-        public void DoRequest() { }
-        public void Close() { }
+        public virtual void DoRequest() { }
+        public virtual void Close() { }
+    }
+
+    /// <summary>
+    /// An ftp:// or ftps:// feed (user, password, directory and file in the URI; else the
+    /// connection's User and Password): downloaded in passive mode, its bytes handed to the
+    /// request's listener as the body (channel 1), the end of the transfer as its end.
+    /// </summary>
+    internal sealed class FtpSource : CloudSource, FtpEventSink
+    {
+        private readonly string url;
+        private readonly ConfigReader settings;
+        private readonly IContentSink listener;
+        private FtpSession session;
+
+        public FtpSource(string url, ConfigReader settings, IContentSink listener)
+        {
+            this.url = url;
+            this.settings = settings ?? new ConfigReader();
+            this.listener = listener;
+        }
+
+        public override void DoRequest()
+        {
+            session = new FtpSession(this, null);
+            session.SetServer(url);
+            if (!url.Substring(0, url.IndexOf('/', url.IndexOf("//") + 2) + 1).Contains("@") && !StringUtil2.IsNullOrEmpty(settings.Get("user")))
+            {
+                session.SetUser(settings.Get("user"));
+                session.SetPassword(settings.Get("password"));
+            }
+            session.gm(StringUtil2.ToInt(settings.Get("timeout"), FtpSettings.dpg));
+            session.SetPassive(true);
+            session.Download();
+        }
+
+        public override void Close()
+        {
+            if (session != null) session.ConnectOrDisconnect(false);
+            session = null;
+        }
+
+        public void WH(int direction, long bytesTransferred, int percentDone, byte[] text) => listener.OnDataChunk(direction, bytesTransferred, percentDone, text);
+
+        public void tF(int direction) => listener.OnSetupDone(direction);
+
+        public void lJ(int code, string description) => listener.OnStatus(code, description);
+
+        public void ep(string command, int replyCode, string replyText) { }
+        public void td(int direction) { }
+        public void lA(int level, string message) { }
+        public void Wn(string entry, string fileName, bool isDirectory, long fileSize, string fileTime) { }
     }
 
     internal static class TransferFactory
     {
         public static CloudSource CreateTransfer(string url, ConfigReader settings, IByteSink listener)
         {
+            if (url.StartsWith("ftp://") || url.StartsWith("ftps://"))
+            {
+                return new FtpSource(url, settings, (IContentSink)listener);
+            }
             throw new RequestException("The source " + url.Substring(0, url.IndexOf(':')) + ":// is not supported by this build.");
         }
     }

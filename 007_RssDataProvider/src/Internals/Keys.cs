@@ -22,7 +22,15 @@ namespace RssDataProvider
 
         public FtpException2(int code, string message) : base(message) { this.code = code; }
 
+        /// <summary>Another error under its own code (0 for one that is no FtpException2).</summary>
+        public FtpException2(Exception inner) : this(inner, inner is FtpException2 e ? e.code : 0, inner.Message) { }
+
+        public FtpException2(Exception inner, int code, string message) : base(message, inner) { this.code = code; }
+
         public int V() => code;
+
+        /// <summary>An error's message.</summary>
+        public static string T(Exception e) => e.Message;
     }
 
     internal interface IPublicKey

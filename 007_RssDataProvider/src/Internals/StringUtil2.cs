@@ -120,6 +120,25 @@ namespace RssDataProvider
         /// <summary>Part of a byte array (start, count).</summary>
         public static byte[] Y(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
         public static bool nw(string a, string b) => string.Equals(a, b);
+        // --- Java-style cutting, splitting and joining (the FTP session's) ---
+        public static string f(string s, int start, int end) => s.Substring(start, end - start);
+        public static string nf(string s, int start) => s.Substring(start);
+        public static bool UN(string s) => IsNullOrEmpty(s);
+        public static int P(string s) => int.Parse(s.Trim(), CultureInfo.InvariantCulture);
+        public static string[] nr(string s, string separator) => s.Split(new[] { separator }, StringSplitOptions.None);
+        /// <summary>Splits at a separator, the parts trimmed or not.</summary>
+        public static string[] w(string s, string separator, bool trim) => Y(s, separator, trim, false);
+        /// <summary>Splits at a separator, the parts trimmed or not, empty parts kept or not.</summary>
+        public static string[] Y(string s, string separator, bool trim, bool keepEmpty)
+        {
+            string[] parts = nr(s, separator);
+            if (trim) parts = Array.ConvertAll(parts, p => p.Trim());
+            return keepEmpty ? parts : Array.FindAll(parts, p => p.Length > 0);
+        }
+        public static string nL(string[] parts, string separator) => string.Join(separator, parts);
+        public static string z(string separator, string[] parts) => string.Join(separator, parts);
+        public static string M(string separator, string[] parts, int start, int count) => string.Join(separator, parts, start, count);
+        public static bool nm(string[] values, string value) => Array.IndexOf(values, value) >= 0;
         /// <summary>Trimmed text; with notNull, never null.</summary>
         public static string HO(string s, bool notNull) => s == null ? (notNull ? "" : null) : s.Trim();
         /// <summary>Never null.</summary>
