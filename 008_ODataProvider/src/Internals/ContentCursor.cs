@@ -70,7 +70,7 @@ namespace ODataProvider
 		/// <summary>How many children the current element has.</summary>
 		public int f() { return this.current.Children.Count; }
 
-		/// <summary>The text of the first element of that name, searched depth first, or null.</summary>
+		/// <summary>The text of the first element of that name (or of its "value"), searched depth first, or null.</summary>
 		public string Find(string name)
 		{
 			return Find(this.root, name);
@@ -79,7 +79,11 @@ namespace ODataProvider
 		private static string Find(Node node, string name)
 		{
 			if (node == null) return null;
-			if (node.Name == name && node.Children.Count == 0) return node.Text;
+			if (node.Name == name)
+			{
+				if (node.Children.Count == 0) return node.Text;
+				foreach (Node child in node.Children) if (child.Name == "value" && child.Children.Count == 0) return child.Text;
+			}
 			foreach (Node child in node.Children)
 			{
 				string found = Find(child, name);

@@ -543,13 +543,18 @@ namespace ODataProvider
 			HttpWebResponse response = null;
 			try
 			{
-				if (Body != null) Body.OnRequestStage(0);
+				if (Body != null)
+				{
+					Body.OnStatus(0, "Connected to " + request.RequestUri.Host);
+					Body.OnRequestStage(0);
+				}
 				if (verb != "GET" && verb != "HEAD" && (sendBody || this.body.Length > 0))
 				{
 					request.ContentLength = this.body.Length;
 					using (Stream output = request.GetRequestStream()) output.Write(this.body, 0, this.body.Length);
 					if (Body != null) Body.OnData(0, this.body.Length, 0, this.body);
 				}
+				if (Body != null) Body.OnCompleted(0);
 				try { response = (HttpWebResponse)request.GetResponse(); }
 				catch (WebException ex)
 				{
@@ -558,12 +563,8 @@ namespace ODataProvider
 				}
 				Receive(response, verb);
 				int status = (int)response.StatusCode;
-				if (status >= 400) throw new ConnectionRefusedException(151, "HTTP protocol error. " + status + " " + response.StatusDescription);
-				if (Body != null)
-				{
-					Body.OnStatus(status, response.StatusDescription);
-					Body.OnCompleted(1);
-				}
+				if (status >= 400) throw new ClientException("HTTP protocol error. " + status + " " + response.StatusDescription);
+				if (Body != null) Body.OnCompleted(1);
 			}
 			catch (IOException ex) { throw new ConnectionRefusedException(10054, "Connection failed: " + ex.Message); }
 			finally

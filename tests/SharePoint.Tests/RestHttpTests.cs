@@ -1,0 +1,103 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using ODataProvider;
+using Xunit;
+
+namespace SharePoint.Tests
+{
+    /// <summary>The REST path's HTTP layer (HttpRequestHandler over the pooled connection) against a server on 127.0.0.1.</summary>
+    public class RestHttpTests : IDisposable
+    {
+        private readonly HttpListener listener = new HttpListener();
+        private readonly string url;
+        private string lastBody, lastAuthorization, lastMethod;
+
+        public RestHttpTests()
+        {
+            TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            url = "http://127.0.0.1:" + port + "/";
+            listener.Prefixes.Add(url);
+            listener.Start();
+            new Thread(Serve) { IsBackground = true }.Start();
+        }
+
+        private void Serve()
+        {
+            while (listener.IsListening)
+            {
+                HttpListenerContext context;
+                try { context = listener.GetContext(); } catch (Exception) { return; }
+                string authorization = context.Request.Headers["Authorization"];
+                if (authorization == null)
+                {
+                    context.Response.StatusCode = 401;
+                    context.Response.AddHeader("WWW-Authenticate", "Basic realm=\"test\"");
+                    context.Response.Close();
+                    continue;
+                }
+                lastAuthorization = authorization;
+                lastMethod = context.Request.HttpMethod;
+                lastBody = new StreamReader(context.Request.InputStream).ReadToEnd();
+                byte[] answer;
+                if (context.Request.Url.AbsolutePath == "/_api/web/lists")
+                {
+                    context.Response.AddHeader("Set-Cookie", "sid=abc; path=/");
+                    context.Response.ContentType = "application/json";
+                    answer = Encoding.UTF8.GetBytes("{\"d\":{\"results\":[{\"Title\":\"Tasks\"}]}}");
+                }
+                else
+                {
+                    context.Response.StatusCode = 404;
+                    context.Response.ContentType = "application/json";
+                    answer = Encoding.UTF8.GetBytes("{\"error\":{\"code\":\"-1\",\"message\":{\"lang\":\"en-US\",\"value\":\"List 'Nope' does not exist.\"}}}");
+                }
+                context.Response.OutputStream.Write(answer, 0, answer.Length);
+                context.Response.Close();
+            }
+        }
+
+        public void Dispose() { listener.Close(); }
+
+        private HttpRequestHandler Handler(string path)
+        {
+            BuilderState item = new BuilderState();
+            item.AI("url", url + path);
+            item.AI("user", "alice");
+            item.AI("password", "secret");
+            item.AI("authscheme", "BASIC");
+            return new HttpRequestHandler(new HttpRequest(item));
+        }
+
+        [Fact]
+        public void PostSendsFormFieldsWithCredentialsAndReadsTheResponse()
+        {
+            HttpRequestHandler handler = Handler("_api/web/lists");
+            handler.AddFormField("name", "a b");
+            byte[] body = new Cr().h(handler, "post");
+
+            Assert.Equal("POST", lastMethod);
+            Assert.Equal("name=a%20b", lastBody);
+            Assert.Equal("Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes("alice:secret")), lastAuthorization);
+            Assert.Equal(200, handler.GetStatusCode());
+            Assert.Contains("\"Title\":\"Tasks\"", Encoding.UTF8.GetString(body));
+            Assert.Equal("application/json", handler.GetContentTypeHeader());
+            Assert.StartsWith("abc", (string)handler.GetCookies()["sid"]);
+        }
+
+        [Fact]
+        public void AnErrorStatusGivesTheServersMessage()
+        {
+            HttpRequestHandler handler = Handler("_api/web/lists/GetByTitle('Nope')");
+            CompileException error = Assert.ThrowsAny<CompileException>(() => new Cr().h(handler, "get"));
+            Assert.Equal("404", error.G());
+            Assert.Equal("List 'Nope' does not exist.", error.Message);
+        }
+    }
+}
