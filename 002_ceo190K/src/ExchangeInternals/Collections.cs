@@ -47,6 +47,8 @@ namespace ceo190K {
 		public int u() { return Count; }
 		public object m(int index) { return this[index]; }
 		public object B(int index) { return this[index]; }
+		/// <summary>The last entry.</summary>
+		public object x() { return Count == 0 ? null : this[Count - 1]; }
 	}
 
 	/// <summary>
@@ -89,6 +91,12 @@ namespace ceo190K {
 		}
 		public bool ContainsKey(string key) {
 			return key != null && entries.Contains(key);
+		}
+		public bool Contains(string key) {
+			return ContainsKey(key);
+		}
+		public void Clear() {
+			entries.Clear();
 		}
 		public void Remove(string key) {
 			entries.Remove(key);

@@ -11,10 +11,33 @@ namespace ceo190K {
 		private readonly List<string> names = new List<string>();
 		private readonly Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
-		/// <summary>The value of an attribute, or "" when it is not there.</summary>
+		private bool positional = false;
+		private IOj index = null;
+		private IOH row = null;
+
+		/// <summary>The value of an attribute, or "" when it is not there (in a positional item, the value at the name's place).</summary>
 		public string nX(string name) {
 			string value;
-			return name != null && values.TryGetValue(name, out value) ? value : "";
+			if (name != null && values.TryGetValue(name, out value)) {
+				return value;
+			}
+			if (positional && index != null && row != null && name != null && index.ContainsKey(name)) {
+				int place = Convert.ToInt32(index.p(name));
+				return place < row.Count ? Convert.ToString(row[place]) ?? "" : "";
+			}
+			return "";
+		}
+
+		/// <summary>Whether the item holds a positional row (column places nc, values nt), as the row readers publish.</summary>
+		public void nv(bool value) { positional = value; }
+		public bool ne() { return positional; }
+		public void nk(IOj places) { index = places; }
+		public object nc() { return index; }
+		public void nz(IOH values) { row = values; }
+		public object nt() { return row; }
+		/// <summary>Sets the value of a name at an index (0 is name#1).</summary>
+		public void ch(string name, string value, int at) {
+			yc(name + "#" + (at + 1), value);
 		}
 
 		public bool Has(string name) {
@@ -132,11 +155,19 @@ namespace ceo190K {
 		public IrX qa() {
 			return input;
 		}
+		/// <summary>The output item being filled (qP publishes it).</summary>
+		public IrX qX() {
+			return current;
+		}
 		public IrX qJ() {
 			return new IrX();
 		}
 		public void Ul(string name, string value) {
 			current.yh(name, value);
+		}
+		/// <summary>Sets an indexed value (0 is name#1) of the output item.</summary>
+		public void ct(string name, string value, int index) {
+			current.ch(name, value, index);
 		}
 		public void qP() {
 			IrX item = current;

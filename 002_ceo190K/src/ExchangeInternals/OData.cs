@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 using EvdeFen.Sql;
 
@@ -144,6 +145,124 @@ namespace ceo190K {
 				}
 			}
 			return value;
+		}
+
+		/// <summary>An EDM type name as the service spells it.</summary>
+		public static string G(string type) {
+			return type ?? "";
+		}
+
+		/// <summary>
+		/// An entity as an Atom entry: its id, edit link, category (namespace.type) and its properties
+		/// (the value each column is to write), leaving out the key on an update.
+		/// </summary>
+		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
+			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
+			ItP props = new ItP();
+			foreach (Vzz property in Ordered(properties, requestType)) {
+				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+			}
+			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
+				+ (AL.fM(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
+				+ (AL.fM(entityType) ? "" : indent + "  <category scheme=\"" + ns + "/scheme\" term=\"" + System.Security.SecurityElement.Escape(schemaNamespace + "." + entityType) + "\" />\r\n")
+				+ (AL.fM(editLink) ? "" : editLink + "\r\n")
+				+ indent + "  <content type=\"application/xml\">\r\n" + indent + "    <m:properties>\r\n" + props + indent + "    </m:properties>\r\n" + indent + "  </content>\r\n" + indent + "</entry>";
+		}
+
+		/// <summary>
+		/// An entity as a JSON object: its type annotation (unless excluded), its id, and its properties,
+		/// leaving out the key on an update; metadata text, when given, closes the object.
+		/// </summary>
+		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
+			ItP props = new ItP();
+			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
+				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
+			}
+			if (!AL.fM(entry)) {
+				props.lq((props.T() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
+			}
+			foreach (Vzz property in Ordered(properties, requestType)) {
+				props.lq((props.T() > 0 ? "," : "") + "\r\n").lq(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+			}
+			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
+		}
+
+		private static List<Vzz> Ordered(INq<string, Vzz> properties, string requestType) {
+			List<Vzz> list = new List<Vzz>();
+			foreach (object key in properties.Keys) {
+				Vzz property = properties.E((string)key);
+				if (!(AL.tS(requestType, "update") && property.IsKey)) {
+					list.Add(property);
+				}
+			}
+			return list;
+		}
+
+		private static string Quote(string value) {
+			return "\"" + (value ?? "").Replace("\\", "\\\\").Replace("\"", "\\\"").Replace("\r", "\\r").Replace("\n", "\\n").Replace("\t", "\\t") + "\"";
+		}
+
+		private static bool Numeric(string type) {
+			return type == "Edm.Byte" || type == "Edm.SByte" || type == "Edm.Int16" || type == "Edm.Int32" || type == "Edm.Int64" || type == "Edm.Single" || type == "Edm.Double" || type == "Edm.Decimal";
+		}
+
+		private static bool Dated(string type) {
+			return type == "Edm.Date" || type == "Edm.DateTime" || type == "Edm.DateTimeOffset" || type == "Edm.Time" || type == "Edm.TimeOfDay";
+		}
+
+		private static string DateText(string value, string type, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+			string pattern = type == "Edm.Date" ? dateFormat : type == "Edm.DateTimeOffset" ? dateTimeOffsetFormat : type == "Edm.DateTime" ? (AL.fM(customDateFormat) ? dateTimeFormat : customDateFormat) : "HH:mm:ss";
+			return Date(value, false).ToString(Net(pattern), CultureInfo.InvariantCulture);
+		}
+
+		private static string Json(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+			string name = indent + Quote(property.f) + ": ";
+			if (property.T != null && property.T.Count > 0) {
+				ItP children = new ItP();
+				foreach (object key in property.T.Keys) {
+					children.lq(children.T() > 0 ? ",\r\n" : "").lq(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				}
+				return name + "{\r\n" + children + "\r\n" + indent + "}";
+			}
+			string type = property.h ?? "";
+			string value = property.k;
+			if (property.dgj || type.StartsWith("#Collection(") || type.StartsWith("Collection(")) {
+				return name + (AL.fM(value) ? "null" : value);
+			}
+			if (AL.fM(value)) {
+				return name + "null";
+			}
+			if (type == "Edm.Boolean") {
+				return name + value.ToLower();
+			}
+			if (Dated(type)) {
+				return name + Quote(DateText(value, type, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+			}
+			if (Numeric(type) && value != "NaN" && value != "INF" && value != "-INF" && (version >= 4 || type == "Edm.Int16" || type == "Edm.Int32")) {
+				return name + value;
+			}
+			return name + Quote(value);
+		}
+
+		private static string Xml(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+			string type = property.h ?? "";
+			if (property.T != null && property.T.Count > 0) {
+				ItP children = new ItP();
+				foreach (object key in property.T.Keys) {
+					children.lq(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				}
+				return indent + "<d:" + property.f + " m:type=\"" + (version >= 4 ? "#" : "") + type + "\">\r\n" + children + indent + "</d:" + property.f + ">\r\n";
+			}
+			string value = property.k;
+			if (AL.fM(value)) {
+				return indent + "<d:" + property.f + " m:null=\"true\"/>\r\n";
+			}
+			if (type == "Edm.Boolean") {
+				value = value.ToLower();
+			} else if (Dated(type)) {
+				value = DateText(value, type, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat);
+			}
+			return indent + "<d:" + property.f + " m:type=\"" + (type.StartsWith("Edm") ? "" : "#") + type + "\">" + System.Security.SecurityElement.Escape(value) + "</d:" + property.f + ">\r\n";
 		}
 
 		private static DateTime Date(string value, bool useUTC) {

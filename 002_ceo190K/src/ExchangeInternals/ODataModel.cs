@@ -147,4 +147,23 @@ namespace ceo190K {
 			return new Ir().m(T);
 		}
 	}
+
+	/// <summary>
+	/// What a service's metadata says it supports: its OData version (n), $apply with aggregate (P),
+	/// filter (T) and groupby (b) transformations, and search (d).
+	/// </summary>
+	internal class gEX {
+		public string n = null;
+		public bool P = false;
+		public bool T = false;
+		public bool b = false;
+		public bool d = false;
+	}
+
+	/// <summary>A sent request: its HTTP exchange (L) and the body read as bytes (g) or as text (F).</summary>
+	internal class Vzj {
+		public IN L = null;
+		public byte[] g = null;
+		public string F = null;
+	}
 }

@@ -26,6 +26,10 @@ namespace ceo190K {
 		public int N(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Removes the characters from begin to end (end excluded).</summary>
 		public ItP C(int begin, int end) { text.Remove(begin, end - begin); return this; }
+		/// <summary>The place where the text first holds a value, or -1.</summary>
+		public int D(string value) { return text.ToString().IndexOf(value, StringComparison.Ordinal); }
+		/// <summary>Replaces the characters from begin to end (end excluded) with a value.</summary>
+		public ItP B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 
@@ -54,7 +58,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's string, number, file and item helpers, under the short names its callers use.
 	/// </summary>
-	internal static class AL {
+	internal static partial class AL {
 		public static bool fM(string value) {
 			return value == null || value.Length == 0;
 		}

@@ -1,0 +1,315 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Net;
+using System.Security.Cryptography;
+using System.Text;
+using System.Web.Script.Serialization;
+
+namespace ceo190K {
+	/// <summary>The string and number helpers of the OData layer.</summary>
+	internal static partial class AL {
+		/// <summary>A JSON string's text with its escapes read (decode), else as it is.</summary>
+		public static string tz(string text, bool decode) {
+			if (!decode || text == null || text.IndexOf('\\') < 0) {
+				return text;
+			}
+			StringBuilder result = new StringBuilder(text.Length);
+			for (int i = 0; i < text.Length; i++) {
+				char c = text[i];
+				if (c != '\\' || i + 1 >= text.Length) {
+					result.Append(c);
+					continue;
+				}
+				char e = text[++i];
+				switch (e) {
+					case 'n': result.Append('\n'); break;
+					case 'r': result.Append('\r'); break;
+					case 't': result.Append('\t'); break;
+					case 'b': result.Append('\b'); break;
+					case 'f': result.Append('\f'); break;
+					case 'u':
+						if (i + 4 < text.Length) {
+							result.Append((char)int.Parse(text.Substring(i + 1, 4), NumberStyles.HexNumber));
+							i += 4;
+						}
+						break;
+					default: result.Append(e); break;
+				}
+			}
+			return result.ToString();
+		}
+
+		/// <summary>A comma list as its items (trimmed when asked).</summary>
+		public static string[] mm(string list, bool trim) {
+			return OE(list ?? "", trim, ',');
+		}
+
+		/// <summary>A text with its XML entities read.</summary>
+		public static string fe(string value) {
+			return value == null ? null : WebUtility.HtmlDecode(value);
+		}
+
+		/// <summary>A number, or the default when the text is not one.</summary>
+		public static double T(string value, double defaultValue, IFormatProvider culture) {
+			double result;
+			return double.TryParse(value, NumberStyles.Float, culture, out result) ? result : defaultValue;
+		}
+
+		/// <summary>A number with at most the given decimals.</summary>
+		public static double P(string value, int decimals, IFormatProvider culture) {
+			return Math.Round(double.Parse(value.Trim(), NumberStyles.Float, culture), decimals);
+		}
+
+		/// <summary>Paths as one comma list.</summary>
+		public static string Qb(string[] paths) {
+			return string.Join(",", paths ?? new string[0]);
+		}
+
+		/// <summary>Whether a text holds another (ignoring case when asked).</summary>
+		public static bool j(string text, string part, bool ignoreCase) {
+			if (text == null || part == null) {
+				return false;
+			}
+			return text.IndexOf(part, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal) >= 0;
+		}
+
+		/// <summary>A part of a multipart body without its leading and trailing line breaks.</summary>
+		public static string QX(string part) {
+			return (part ?? "").Trim('\r', '\n');
+		}
+
+		/// <summary>Bytes as UTF-8 text.</summary>
+		public static string Oq(byte[] bytes, int offset, int count) {
+			return Encoding.UTF8.GetString(bytes, offset, count);
+		}
+	}
+
+	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
+	internal static class bEK {
+		public static bool E(string value) {
+			return AL.tH(value, false);
+		}
+	}
+
+	/// <summary>A log file: I opens it, u appends a message of a verbosity level.</summary>
+	internal sealed class bI {
+		private readonly string path;
+		private bI(string path) { this.path = path; }
+		public static bI I(string path) { return new bI(path); }
+		public void u(int level, string message) {
+			File.AppendAllText(path, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + message + Environment.NewLine);
+		}
+	}
+
+	/// <summary>The entity a key or id names is not there.</summary>
+	internal class LK : bA {
+		public LK(string message) : base("404", message) { }
+	}
+
+	/// <summary>The return type of a function or action: its entity set (m), entity set path (g) and type (l).</summary>
+	internal class gEC {
+		public string m = "";
+		public string g = "";
+		public string l = "";
+	}
+
+	/// <summary>The parts of a multipart (batch) response: m takes the body, T() splits it, p counts, T(i) gives a part.</summary>
+	internal class bEI {
+		private string body = "";
+		private readonly List<string> parts = new List<string>();
+
+		public void m(string text) { body = text ?? ""; }
+
+		public void T() {
+			parts.Clear();
+			int lineEnd = body.IndexOf("\r\n", StringComparison.Ordinal);
+			string first = (lineEnd < 0 ? body : body.Substring(0, lineEnd)).Trim();
+			if (!first.StartsWith("--")) {
+				return;
+			}
+			foreach (string part in body.Split(new string[] { first }, StringSplitOptions.None)) {
+				if (part.Trim().Length == 0 || part.StartsWith("--")) {
+					continue;
+				}
+				string text = part;
+				// A changeset inside the batch holds the responses as its own parts.
+				int nested = text.IndexOf("boundary=", StringComparison.OrdinalIgnoreCase);
+				if (nested >= 0 && text.IndexOf("multipart/mixed", StringComparison.OrdinalIgnoreCase) >= 0) {
+					int start = text.IndexOf("\r\n\r\n", StringComparison.Ordinal);
+					bEI inner = new bEI();
+					inner.m(start < 0 ? "" : text.Substring(start + 4));
+					inner.T();
+					parts.AddRange(inner.parts);
+					continue;
+				}
+				parts.Add(text);
+			}
+		}
+
+		public int p() { return parts.Count; }
+		public string T(int index) { return parts[index]; }
+	}
+
+	/// <summary>
+	/// Finds the error a response body carries: the first of the message paths (a comma list) that
+	/// is in the JSON (/json/...) or XML body, with the code of the first code path present.
+	/// </summary>
+	internal static class gL {
+		public static string l(string content, string format, string messagePrefix, string codePrefix, string messagePaths, string codePaths, string status) {
+			Dictionary<string, string> values = Values(content, format);
+			string message = First(values, messagePaths);
+			if (AL.fM(message)) {
+				return "";
+			}
+			string code = First(values, codePaths);
+			return (AL.fM(code) ? "" : code + ": ") + message;
+		}
+
+		private static string First(Dictionary<string, string> values, string paths) {
+			string value;
+			foreach (string path in AL.mm(paths, true)) {
+				if (values.TryGetValue(path, out value) && !AL.fM(value)) {
+					return value;
+				}
+			}
+			return null;
+		}
+
+		private static Dictionary<string, string> Values(string content, string format) {
+			Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+			if (AL.fM(content)) {
+				return values;
+			}
+			if (AL.tS(format, "JSON") || content.TrimStart().StartsWith("{")) {
+				try {
+					Walk(new JavaScriptSerializer().DeserializeObject(content), "/json", values);
+				} catch (ArgumentException) {
+				}
+			} else {
+				bEb xml = new bEb();
+				xml.JG(content);
+				foreach (string path in new string[] { "/error/message", "/error/innererror/message", "/entry/content/properties/error/message", "/entry/content/properties/error/innererror/message", "/feed/error/message", "/feed/error/innererror/message", "/error/code", "/error/innererror/code", "/error/error_code" }) {
+					if (xml.JQ(path)) {
+						xml.D(path);
+						values[path] = xml.j();
+					}
+				}
+			}
+			return values;
+		}
+
+		private static void Walk(object node, string path, Dictionary<string, string> values) {
+			IDictionary<string, object> map = node as IDictionary<string, object>;
+			if (map != null) {
+				foreach (KeyValuePair<string, object> entry in map) {
+					Walk(entry.Value, path + "/" + entry.Key, values);
+				}
+			} else if (node != null && !(node is object[])) {
+				values[path] = Convert.ToString(node, CultureInfo.InvariantCulture);
+			}
+		}
+	}
+
+	/// <summary>
+	/// The OAuth settings of a request: the access token (and secret), the client (consumer) id and
+	/// secret, the OAuth version, and for a 1.0 signature the content type and body sent.
+	/// </summary>
+	internal class gEO {
+		internal string version = "2.0";
+		internal string token = "";
+		internal string tokenSecret = "";
+		internal string clientId = "";
+		internal string clientSecret = "";
+		internal string contentType = "";
+		internal string body = "";
+
+		/// <summary>The OAuth settings of an input item.</summary>
+		public static gEO jk(IrX settings) {
+			gEO oauth = new gEO();
+			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
+			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
+			oauth.tokenSecret = AL.tN(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
+			oauth.clientId = AL.tN(settings.nX("oauthclientid"), settings.nX("client_id"));
+			oauth.clientSecret = AL.tN(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
+			return oauth;
+		}
+
+		/// <summary>The OAuth settings of an operation's input.</summary>
+		public static gEO js(IKd context) {
+			return jk(context.qa());
+		}
+
+		/// <summary>Takes a token the context holds when the settings gave none.</summary>
+		public void jN(IKd context) {
+			if (AL.fM(token)) {
+				token = AL.tN(context.nU("oauthaccesstoken"), context.nU("token"));
+			}
+		}
+
+		public void Pw(string type) { contentType = type ?? ""; }
+		public void Pt(string text) { body = text ?? ""; }
+	}
+
+	/// <summary>
+	/// OAuth request signing: I names the token of the settings under oauthaccesstoken; V gives the
+	/// Authorization value of a request: "Bearer token" for OAuth 2.0, an HMAC-SHA1 signed OAuth
+	/// header for 1.0 (over the method, the URL, its query and a form body).
+	/// </summary>
+	internal static class gEF {
+		public static void I(IrX settings) {
+			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
+				settings.yc("oauthaccesstoken", settings.nX("token"));
+			}
+		}
+
+		public static string V(gEO oauth, string method, string url) {
+			if (!oauth.version.StartsWith("1")) {
+				return "Bearer " + oauth.token;
+			}
+			SortedDictionary<string, string> parameters = new SortedDictionary<string, string>(StringComparer.Ordinal);
+			parameters["oauth_consumer_key"] = oauth.clientId;
+			parameters["oauth_nonce"] = Guid.NewGuid().ToString("N");
+			parameters["oauth_signature_method"] = "HMAC-SHA1";
+			parameters["oauth_timestamp"] = ((long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalSeconds).ToString(CultureInfo.InvariantCulture);
+			parameters["oauth_version"] = "1.0";
+			if (!AL.fM(oauth.token)) {
+				parameters["oauth_token"] = oauth.token;
+			}
+			Uri uri = new Uri(url);
+			List<string> pairs = new List<string>();
+			if (uri.Query.Length > 1) {
+				pairs.AddRange(uri.Query.Substring(1).Split('&'));
+			}
+			if (AL.tS(oauth.contentType, "application/x-www-form-urlencoded") && !AL.fM(oauth.body)) {
+				pairs.AddRange(oauth.body.Split('&'));
+			}
+			List<string> all = new List<string>();
+			foreach (KeyValuePair<string, string> p in parameters) {
+				all.Add(Escape(p.Key) + "=" + Escape(p.Value));
+			}
+			foreach (string pair in pairs) {
+				int eq = pair.IndexOf('=');
+				string name = Uri.UnescapeDataString(eq < 0 ? pair : pair.Substring(0, eq));
+				string value = eq < 0 ? "" : Uri.UnescapeDataString(pair.Substring(eq + 1).Replace('+', ' '));
+				all.Add(Escape(name) + "=" + Escape(value));
+			}
+			all.Sort(StringComparer.Ordinal);
+			string baseUrl = uri.GetLeftPart(UriPartial.Path);
+			string signatureBase = method.ToUpperInvariant() + "&" + Escape(baseUrl) + "&" + Escape(string.Join("&", all.ToArray()));
+			using (HMACSHA1 hmac = new HMACSHA1(Encoding.ASCII.GetBytes(Escape(oauth.clientSecret) + "&" + Escape(oauth.tokenSecret)))) {
+				parameters["oauth_signature"] = Convert.ToBase64String(hmac.ComputeHash(Encoding.ASCII.GetBytes(signatureBase)));
+			}
+			StringBuilder header = new StringBuilder("OAuth ");
+			foreach (KeyValuePair<string, string> p in parameters) {
+				header.Append(header.Length > 6 ? ", " : "").Append(Escape(p.Key)).Append("=\"").Append(Escape(p.Value)).Append('"');
+			}
+			return header.ToString();
+		}
+
+		private static string Escape(string value) {
+			return Uri.EscapeDataString(value ?? "");
+		}
+	}
+}

@@ -1,0 +1,304 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
+	internal interface Vs {
+		void cy(IKd settings);
+	}
+
+	/// <summary>Takes the rows of a batch at once.</summary>
+	internal interface Vu {
+		void cF(INb<IrX> rows);
+	}
+
+	/// <summary>The owner of a reader: takes its rows.</summary>
+	internal interface VA : Vs, Vu {
+	}
+
+	/// <summary>
+	/// Reads rows out of a JSON document: each object at a repeat path (G) is a row; a value whose
+	/// path the map (ch) names goes to that column (values outside the rows go to every row); any
+	/// other value of a row goes to the column its path below the row gives, the parts joined by the
+	/// separator (Y, default '.'); an array inside a row is kept as its JSON text. The text comes in
+	/// chunks (N, J); x publishes the rows to the context (or to the owner set with B), positional:
+	/// the column names (aik) and each row's values (ail).
+	/// </summary>
+	internal class VK : Ib {
+		public static int aks = 1;
+		protected internal IKd settings;
+		protected internal readonly q parser = new q();
+		protected internal ItP aio = new ItP();
+		protected internal ItP u = new ItP();
+		protected internal IOj aik = new IOj();
+		protected internal IOH ail = new IOH();
+		protected internal bool aja = true;
+		protected internal VA owner = null;
+		protected internal IOj map = new IOj();
+		protected internal INb<string> repeats = new INb<string>();
+		protected internal INb<string> subRepeats = new INb<string>();
+		protected internal char separator = '.';
+		protected internal bool documentValues = true;
+		private int mode = 0;
+		private string rowPath = null;
+		private int rowObjects = 0;
+		private IOH row = null;
+		private readonly IOj outside = new IOj();
+		private bool hasValue = false;
+		private int captureDepth = -1;
+		private string capturePath = null;
+		private readonly StringBuilder capture = new StringBuilder();
+		private readonly List<bool> captureFirst = new List<bool>();
+		private int depth = 0;
+
+		public VK(IKd settings) {
+			this.settings = settings;
+			parser.V(this);
+		}
+
+		public void f(int readMode) { mode = readMode; }
+		public void B(VA target) { owner = target; }
+		public void Y(char pathSeparator) { separator = pathSeparator; }
+		/// <summary>Names for the repeat elements themselves (path to column), added to the map.</summary>
+		public void K(IOj repeatNames) { Add(repeatNames); }
+		public void ch(IOj columns) { Add(columns); }
+		public void G(INb<string> repeatPaths) {
+			foreach (string path in repeatPaths) {
+				repeats.Add(Trim(path));
+			}
+		}
+		/// <summary>Whether the values outside the rows go to the rows.</summary>
+		public void V(bool value) { documentValues = value; }
+		/// <summary>The content type and charset: the text comes decoded, so they change nothing here.</summary>
+		public void L(string contentType) { }
+		public void H(string charset) { }
+		public void N(string text) {
+			parser.j(text);
+			parser.h();
+		}
+		public void J(char[] buffer, int offset, int length) {
+			parser.j(buffer, offset, length);
+			parser.h();
+		}
+
+		/// <summary>Reads the rest and publishes the rows.</summary>
+		public void x() {
+			parser.h(true);
+			foreach (object item in ail) {
+				IOH values = (IOH)item;
+				if (documentValues) {
+					foreach (string name in outside.Keys()) {
+						Set(values, name, Convert.ToString(outside.p(name)));
+					}
+				}
+				while (values.u() < aik.o()) {
+					values.Add(null);
+				}
+				IrX published = settings.qX();
+				published.nv(true);
+				published.nk(aik);
+				published.nz(values);
+				if (owner != null) {
+					owner.cy(settings);
+				} else {
+					settings.qP();
+				}
+			}
+			ail = new IOH();
+			outside.Clear();
+		}
+
+		private void Add(IOj columns) {
+			if (columns == null) return;
+			foreach (string path in columns.Keys()) {
+				map.j(Trim(path), columns.p(path));
+			}
+		}
+
+		protected static string Trim(string path) {
+			return path.Length > 1 && path.EndsWith("/") ? path.Substring(0, path.Length - 1) : path;
+		}
+
+		private static string Segment(string name) {
+			return name.IndexOf('.') >= 0 || name.IndexOf('@') >= 0 ? "[" + name + "]" : name;
+		}
+
+		public virtual void s(string name) {
+			string path = aio.ToString();
+			if (captureDepth >= 0) {
+				Capture(name, true);
+				return;
+			}
+			if (name == "{") {
+				depth++;
+				if (row == null && repeats.Contains(path)) {
+					rowPath = path;
+					rowObjects = depth;
+					row = new IOH();
+				}
+				return;
+			}
+			if (name == "[") {
+				if (row != null && path != rowPath && !repeats.Contains(path)) {
+					captureDepth = 0;
+					capturePath = path;
+					capture.Length = 0;
+					captureFirst.Clear();
+					Capture(name, true);
+				}
+				return;
+			}
+			if (name.Length > 0) {
+				aio.lq("/" + Segment(name));
+			}
+			u.E(0);
+			hasValue = false;
+		}
+
+		public virtual void M(string text) {
+			if (captureDepth >= 0) {
+				Capture(text, false);
+				return;
+			}
+			u.E(0);
+			u.lq(text);
+			hasValue = true;
+		}
+
+		public virtual void g(string name) {
+			if (captureDepth >= 0) {
+				Capture(name, true);
+				if (captureDepth < 0) {
+					Value(capturePath, capture.ToString());
+				}
+				return;
+			}
+			if (name == "}") {
+				if (row != null && depth == rowObjects && aio.ToString() == rowPath) {
+					ail.Add(row);
+					row = null;
+				}
+				depth--;
+				return;
+			}
+			if (name == "]") {
+				return;
+			}
+			string path = aio.ToString();
+			if (hasValue) {
+				string text = u.ToString();
+				Value(path, parser.quoted || text != "null" ? AL.tz(text, true) : null);
+				hasValue = false;
+			}
+			if (name.Length > 0 && path.Length > 0) {
+				aio.C(path.LastIndexOf('/'), path.Length);
+			}
+		}
+
+		/// <summary>A value at a path: to its mapped column, else to the row's column of its path, else kept for the rows.</summary>
+		private void Value(string path, string value) {
+			string column = (string)map.p(path);
+			if (row == null) {
+				if (column != null) {
+					outside.j(column, value);
+				}
+				return;
+			}
+			if (column == null) {
+				if (!path.StartsWith(rowPath + "/")) {
+					return;
+				}
+				column = path.Substring(rowPath.Length + 1).Replace("[", "").Replace("]", "").Replace('/', separator);
+			}
+			Set(row, column, value);
+		}
+
+		private void Set(IOH values, string column, string value) {
+			if (!aik.ContainsKey(column)) {
+				aik.j(column, aik.o());
+			}
+			int place = (int)aik.p(column);
+			while (values.u() <= place) {
+				values.Add(null);
+			}
+			values[place] = value;
+		}
+
+		/// <summary>Writes an array inside a row back as JSON text, event by event.</summary>
+		private void Capture(string token, bool structural) {
+			if (!structural) {
+				Comma();
+				capture.Append(parser.quoted ? "\"" + token + "\"" : token);
+				return;
+			}
+			if (token == "{" || token == "[") {
+				Comma();
+				capture.Append(token);
+				captureFirst.Add(true);
+				captureDepth++;
+			} else if (token == "}" || token == "]") {
+				capture.Append(token);
+				captureFirst.RemoveAt(captureFirst.Count - 1);
+				captureDepth--;
+				if (captureDepth == 0) {
+					captureDepth = -1;
+				}
+			} else if (token.Length > 0) {
+				Comma();
+				capture.Append('"').Append(token.Replace("\"", "\\\"")).Append("\":");
+				captureFirst[captureFirst.Count - 1] = true;
+			}
+		}
+
+		private void Comma() {
+			int last = captureFirst.Count - 1;
+			if (last < 0) return;
+			if (!captureFirst[last] && capture.Length > 0 && capture[capture.Length - 1] != ':') {
+				capture.Append(',');
+			}
+			captureFirst[last] = false;
+		}
+	}
+
+	/// <summary>The JSON row reader of the OData response reader.</summary>
+	internal class Vr : VK {
+		public Vr(IKd settings) : base(settings) { }
+	}
+
+	/// <summary>
+	/// The JSON row reader under the names of the navigation reader (ODataJsonReader): Q sets the
+	/// map and repeat paths (and the nested repeat paths), j the collection columns, I and A take
+	/// text, A() publishes.
+	/// </summary>
+	internal class Vm : VK {
+		public static int ahk = 2;
+		public Vm(IKd settings) : base(settings) { }
+		/// <summary>The collection format (json or xml) of the values: the reader writes arrays as JSON.</summary>
+		public void Y(string format) { }
+		public void I(string text) { N(text); }
+		public void A(char[] buffer, int offset, int length) { J(buffer, offset, length); }
+		public void K(string charset) { H(charset); }
+		/// <summary>Whether the values outside the rows go to the rows.</summary>
+		public void L(bool value) { V(value); }
+		public void Q(INb<string> nestedRepeats) {
+			foreach (string path in nestedRepeats) {
+				subRepeats.Add(Trim(path));
+			}
+		}
+		public void j(IOj collections) { ch(collections); }
+		/// <summary>Whether "}" ends are reported to g.</summary>
+		public void C(bool value) { aja = value; }
+		public void m(bool value) { }
+		/// <summary>The map and the repeat paths; the nested repeat paths, when set, are the rows.</summary>
+		public void Q(IOj columns, INb<string> repeatPaths, bool replace) {
+			if (replace) {
+				map = new IOj();
+				repeats.Clear();
+			}
+			ch(columns);
+			G(subRepeats.Count > 0 ? subRepeats : repeatPaths);
+		}
+		public void A() { x(); }
+	}
+}

@@ -1,0 +1,180 @@
+using System;
+using System.Collections.Generic;
+
+namespace ceo190K {
+	/// <summary>
+	/// Reads rows out of an XML document (an Atom feed): each element at a repeat path (cM) is a row;
+	/// a value whose path the map (cg) names goes to that column ("path@attribute" for an attribute;
+	/// values outside the rows go to every row); any other element text of a row goes to the column
+	/// its path below the row gives (without content/properties and prefixes, the parts joined by
+	/// '_'). The text comes whole (I) or in chunks (Q); ev publishes the rows positionally, as the
+	/// JSON reader does. The feed's link rel="next" is kept as the next page (o), the count of rows
+	/// as B.
+	/// </summary>
+	internal class gC : gV {
+		protected internal IKd settings;
+		protected internal readonly bEb parser = new bEb();
+		private IOj map = new IOj();
+		private readonly INb<string> repeats = new INb<string>();
+		private readonly INb<string> subRepeats = new INb<string>();
+		private readonly IOj aik = new IOj();
+		private readonly IOH rows = new IOH();
+		private readonly IOj outside = new IOj();
+		private VA owner = null;
+		private bool documentValues = true;
+		private string path = "";
+		private string rowPath = null;
+		private IOH row = null;
+		private string text = "";
+		public string o = "";
+		public int B = 0;
+
+		public gC(IKd settings) {
+			this.settings = settings;
+			parser.L(this);
+		}
+
+		/// <summary>Whether the values outside the rows go to the rows.</summary>
+		public void C(bool value) { documentValues = value; }
+		public void cg(IOj columns) {
+			foreach (string key in columns.Keys()) {
+				map.j(key, columns.p(key));
+			}
+		}
+		/// <summary>The content type: the text comes decoded, so it changes nothing here.</summary>
+		public void V(string contentType) { }
+		public void cM(INb<string> repeatPaths) {
+			foreach (string p in repeatPaths) {
+				repeats.Add(p.TrimEnd('/'));
+			}
+		}
+		public void I(string document) {
+			char[] chars = (document ?? "").ToCharArray();
+			parser.Q(chars, 0, chars.Length);
+		}
+		public void Q(char[] buffer, int offset, int length) { parser.Q(buffer, offset, length); }
+
+		/// <summary>Publishes the rows read.</summary>
+		public void ev() {
+			B = rows.u();
+			foreach (object item in rows) {
+				IOH values = (IOH)item;
+				if (documentValues) {
+					foreach (string name in outside.Keys()) {
+						Set(values, name, Convert.ToString(outside.p(name)));
+					}
+				}
+				while (values.u() < aik.o()) {
+					values.Add(null);
+				}
+				IrX published = settings.qX();
+				published.nv(true);
+				published.nk(aik);
+				published.nz(values);
+				if (owner != null) {
+					owner.cy(settings);
+				} else {
+					settings.qP();
+				}
+			}
+			rows.Clear();
+		}
+
+		protected void Owner(VA target) { owner = target; }
+		protected void Nested(INb<string> paths) {
+			foreach (string p in paths) {
+				subRepeats.Add(p.TrimEnd('/'));
+			}
+		}
+		protected void Replace(IOj columns, INb<string> repeatPaths) {
+			map = new IOj();
+			repeats.Clear();
+			cg(columns);
+			cM(subRepeats.Count > 0 ? subRepeats : repeatPaths);
+		}
+
+		private static string Local(string name) {
+			int colon = name.IndexOf(':');
+			return colon >= 0 ? name.Substring(colon + 1) : name;
+		}
+
+		public void U(string uri, string prefix, string qualifiedName, bool isEmpty) {
+			path += "/" + Local(qualifiedName);
+			text = "";
+			if (row == null && repeats.Contains(path)) {
+				rowPath = path;
+				row = new IOH();
+			}
+			for (int i = 0; i < parser.S(); i++) {
+				string attribute = Local(parser.K(i));
+				Value(path + "@" + attribute, parser.m(i), false);
+			}
+			if (Local(qualifiedName) == "link" && parser.B("rel") == "next" && (row == null)) {
+				o = parser.B("href") ?? "";
+			}
+		}
+
+		public void i(string uri, string prefix, string qualifiedName, bool isEmpty) {
+			if (row != null && path == rowPath) {
+				rows.Add(row);
+				row = null;
+			} else if (text.Trim().Length > 0 || isEmpty) {
+				Value(path, text, true);
+			}
+			text = "";
+			path = path.Substring(0, path.LastIndexOf('/'));
+		}
+
+		public void M(string value) { text += value; }
+
+		private void Value(string at, string value, bool element) {
+			string column = (string)map.p(at);
+			if (row == null) {
+				if (column != null) {
+					outside.j(column, value);
+				}
+				return;
+			}
+			if (column == null) {
+				if (!element || !at.StartsWith(rowPath + "/")) {
+					return;
+				}
+				column = at.Substring(rowPath.Length + 1);
+				if (column.StartsWith("content/properties/")) {
+					column = column.Substring("content/properties/".Length);
+				}
+				column = column.Replace('/', '_');
+			}
+			Set(row, column, value);
+		}
+
+		private void Set(IOH values, string column, string value) {
+			if (!aik.ContainsKey(column)) {
+				aik.j(column, aik.o());
+			}
+			int place = (int)aik.p(column);
+			while (values.u() <= place) {
+				values.Add(null);
+			}
+			values[place] = value;
+		}
+	}
+
+	/// <summary>The XML row reader under the names of the OData response reader.</summary>
+	internal class gEN : gC {
+		public gEN(IKd settings) : base(settings) { }
+		/// <summary>The collection format of the values and the charset: the reader keeps element text as it is.</summary>
+		public void T(string format) { }
+		public void W(string charset) { }
+		/// <summary>Whether the values outside the rows go to the rows.</summary>
+		public void A(bool value) { C(value); }
+		public void K(bool value) { }
+		public void I(bool value) { }
+		public void Z(VA target) { Owner(target); }
+		public void S(IOj collections) { cg(collections); }
+		public void G(INb<string> nestedRepeats) { Nested(nestedRepeats); }
+		public void R(IOj columns, INb<string> repeatPaths, bool replace) { Replace(columns, repeatPaths); }
+		public void m(string document) { I(document); }
+		public void Q() { ev(); }
+	}
+}
