@@ -89,6 +89,7 @@ namespace RssDataProvider
     {
         private readonly Decoder decoder;
         private readonly IByteSink target;
+        private readonly IRowSink rowTarget;
 
         public CharsetDecoder(string encoding, IByteSink target)
         {
@@ -96,18 +97,31 @@ namespace RssDataProvider
             this.target = target;
         }
 
+        /// <summary>Hands the characters to an XML event sink (its AppendCharacters).</summary>
+        public CharsetDecoder(string encoding, IRowSink target)
+        {
+            this.decoder = Encoding.GetEncoding(encoding.Trim('"')).GetDecoder();
+            this.rowTarget = target;
+        }
+
+        private void Hand(char[] chars, int n)
+        {
+            if (target != null) target.OnChars(chars, 0, n);
+            else rowTarget.AppendCharacters(chars, 0, n);
+        }
+
         public void Decode(byte[] bytes, int offset, int count)
         {
             char[] chars = new char[decoder.GetCharCount(bytes, offset, count)];
             int n = decoder.GetChars(bytes, offset, count, chars, 0);
-            if (n > 0) target.OnChars(chars, 0, n);
+            if (n > 0) Hand(chars, n);
         }
 
         public void Flush()
         {
             char[] chars = new char[8];
             int n = decoder.GetChars(new byte[0], 0, 0, chars, 0, true);
-            if (n > 0) target.OnChars(chars, 0, n);
+            if (n > 0) Hand(chars, n);
         }
     }
 

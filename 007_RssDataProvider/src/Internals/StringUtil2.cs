@@ -120,6 +120,9 @@ namespace RssDataProvider
         /// <summary>Part of a byte array (start, count).</summary>
         public static byte[] Y(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
         public static bool nw(string a, string b) => string.Equals(a, b);
+        public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
+        /// <summary>The index of a name in the names, case ignored, or -1.</summary>
+        public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
         // --- Java-style cutting, splitting and joining (the FTP session's) ---
         public static string f(string s, int start, int end) => s.Substring(start, end - start);
         public static string nf(string s, int start) => s.Substring(start);
