@@ -93,23 +93,4 @@ namespace FacebookConnector
 	{
 	}
 
-	/// <summary>The metadata of an entity set a batch writer writes (IBatchWriter).</summary>
-	internal class EntityMetadata
-	{
-	}
-
-	/// <summary>The context the template language's elements and writers run in.</summary>
-	internal class ExecutionContext
-	{
-	}
-
-	/// <summary>The elements an error sink is given (IErrorSink).</summary>
-	internal class ElementList
-	{
-	}
-
-	/// <summary>The header, cookie and parameter map of the HTTP components, keyed by name.</summary>
-	internal class JsonParser
-	{
-	}
 }

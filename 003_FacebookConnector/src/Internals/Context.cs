@@ -126,6 +126,14 @@ namespace FacebookConnector
 			return order.ToArray();
 		}
 
+		/// <summary>The value of a name (N); BS the same, null where it is empty and emptyAsNull is set; Br every value; Bz sets one.</summary>
+		public string N(string name) { return wf(name); }
+		public string BS(string name, bool emptyAsNull) { string v = wf(name); return emptyAsNull && v == "" ? null : v; }
+		public ElementList Br(string name, bool unused) { ElementList list = new ElementList(); list.AddRange(ValuesOf(name)); return list; }
+		public void Bz(string name, string value) { hQ(name, value); }
+		/// <summary>The names (Bx): those that match a pattern with * wildcards, or all for none.</summary>
+		public ElementList Bx(string pattern, bool unused) { ElementList list = new ElementList(); list.AddRange(pattern == null ? iZ() : GetNamesLike(pattern)); return list; }
+
 		/// <summary>Every value of a name.</summary>
 		internal List<string> ValuesOf(string name)
 		{

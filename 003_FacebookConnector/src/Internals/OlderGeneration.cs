@@ -9,6 +9,10 @@ namespace FacebookConnector
 		public DateException(string code, string message) : base(code, message)
 		{
 		}
+
+		/// <summary>The code (L) and the message (k).</summary>
+		public string L() { return GetCode(); }
+		public string k() { return Message; }
 	}
 
 	/// <summary>The list the older operation, cache and replication classes keep their rows, columns and names in.</summary>

@@ -41,6 +41,17 @@ namespace FacebookConnector
 		{
 			return bytes.ToArray();
 		}
+
+		/// <summary>Writes bytes (Bv); FY flushes them.</summary>
+		public void Bv(byte[] data)
+		{
+			bytes.Write(data, 0, data.Length);
+		}
+
+		public void FY()
+		{
+			bytes.Flush();
+		}
 	}
 }
 

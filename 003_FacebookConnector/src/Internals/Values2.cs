@@ -229,6 +229,24 @@ namespace FacebookConnector
 	/// <summary>Java-style string helpers: u is Substring(start, end), V Substring(start), C equality without case.</summary>
 	internal static class StringHelper
 	{
+		/// <summary>Whether a text is null or empty (Df).</summary>
+		public static bool Df(string value)
+		{
+			return string.IsNullOrEmpty(value);
+		}
+
+		/// <summary>A text as a flag (Dh): true, yes, on or 1; the default where it is empty.</summary>
+		public static bool Dh(string value, bool defaultValue)
+		{
+			return Strings.xj(value, defaultValue);
+		}
+
+		/// <summary>The parts of a comma-separated list (Da), trimmed when asked.</summary>
+		public static string[] Da(string value, bool trim)
+		{
+			return Strings.DN(value, trim, ',');
+		}
+
 		public static string u(string value, int start, int end)
 		{
 			return value.Substring(start, end - start);
