@@ -120,6 +120,31 @@ namespace RssDataProvider
         /// <summary>Part of a byte array (start, count).</summary>
         public static byte[] Y(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
         public static bool nw(string a, string b) => string.Equals(a, b);
+        /// <summary>
+        /// Rows (each a ValueList) as delimited lines, each ended by CRLF: a value that holds the
+        /// delimiter, a quote or a line break is quoted (every value when quoteAll), quotes doubled.
+        /// </summary>
+        public static string Join(ValueList rows, string delimiter, bool quoteAll)
+        {
+            StringBuilder text = new StringBuilder();
+            foreach (object row in rows)
+            {
+                bool first = true;
+                foreach (object item in (ValueList)row)
+                {
+                    if (!first) text.Append(delimiter);
+                    first = false;
+                    string value = item == null ? "" : Convert.ToString(item, CultureInfo.InvariantCulture);
+                    if (quoteAll || value.Contains(delimiter) || value.IndexOfAny(new[] { '"', '\r', '\n' }) >= 0)
+                    {
+                        value = "\"" + value.Replace("\"", "\"\"") + "\"";
+                    }
+                    text.Append(value);
+                }
+                text.Append("\r\n");
+            }
+            return text.ToString();
+        }
         public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
         /// <summary>The index of a name in the names, case ignored, or -1.</summary>
         public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
