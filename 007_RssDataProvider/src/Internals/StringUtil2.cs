@@ -281,7 +281,7 @@ namespace RssDataProvider
             if (IsNullOrEmpty(folder) || Path.IsPathRooted(path)) return path;
             return Path.Combine(folder, path);
         }
-        public static StreamOpener GetStreamOpener(ConfigSource p) => new StreamOpener();
+        public static StreamOpener GetStreamOpener(ConfigSource p) => new LocalStreamOpener();
         /// <summary>Opens a local file for writing (appending when asked).</summary>
         public static OutputStream f(ConfigSource p, string path, bool append) => new OutputStream(new System.IO.FileStream(NormalizePath(path), append ? FileMode.Append : FileMode.Create, FileAccess.Write));
         public static byte[] ReadAllBytes(ConfigSource p, string path) => File.ReadAllBytes(path);
@@ -318,7 +318,13 @@ namespace RssDataProvider
     }
 
     /// <summary>Opens a local file for reading ("r") or writing.</summary>
-    internal class StreamOpener
+    internal interface StreamOpener
+    {
+        object OpenLocation(string path, string mode, bool append);
+    }
+
+    /// <summary>Opens local files.</summary>
+    internal class LocalStreamOpener : StreamOpener
     {
         public object OpenLocation(string path, string mode, bool append)
         {
