@@ -287,6 +287,12 @@ namespace FacebookConnector
 			language = value;
 		}
 
+		/// <summary>The language of the messages.</summary>
+		public static string GetLanguage()
+		{
+			return language;
+		}
+
 		/// <summary>An error of the given code with the message translated by the table and formatted.</summary>
 		public static FilterException U(MessageLocalizer messages, string code, string format, object[] args)
 		{
