@@ -63,6 +63,7 @@ namespace GoogleCalendarProvider {
 		public object get(int index) { return this[index]; }
 		public void set(int index, object value) { this[index] = value; }
 		public int v() { return Count; }
+		public object D(int index) { return this[index]; }
 		public void I(int index, object value) { this[index] = value; }
 		/// <summary>Puts a value at an index at or past the end, filling the gap with nulls.</summary>
 		public void Q(int index, object value) {

@@ -18,21 +18,28 @@ namespace GoogleCalendarProvider {
 		public NotFoundException(string message) : base(message) { }
 	}
 
-	/// <summary>A request body read from another stream.</summary>
+	/// <summary>
+	/// A request body read from another stream (caj); the zip stream writer writes through it:
+	/// WriteByte(int) a byte, dm flushes, Finish closes.
+	/// </summary>
 	internal class ContentStream : Stream {
-		private readonly Stream inner;
-		public ContentStream(Stream inner) { this.inner = inner; }
-		public override bool CanRead { get { return inner.CanRead; } }
-		public override bool CanSeek { get { return inner.CanSeek; } }
-		public override bool CanWrite { get { return false; } }
-		public override long Length { get { return inner.Length; } }
-		public override long Position { get { return inner.Position; } set { inner.Position = value; } }
+		internal Stream caj;
+		protected ContentStream() { }
+		public ContentStream(Stream inner) { caj = inner; }
+		public override bool CanRead { get { return caj.CanRead; } }
+		public override bool CanSeek { get { return caj.CanSeek; } }
+		public override bool CanWrite { get { return caj != null && caj.CanWrite; } }
+		public override long Length { get { return caj.Length; } }
+		public override long Position { get { return caj.Position; } set { caj.Position = value; } }
 		public override void Flush() { }
-		public override int Read(byte[] buffer, int offset, int count) { return inner.Read(buffer, offset, count); }
-		public override long Seek(long offset, SeekOrigin origin) { return inner.Seek(offset, origin); }
+		public override int Read(byte[] buffer, int offset, int count) { return caj.Read(buffer, offset, count); }
+		public override long Seek(long offset, SeekOrigin origin) { return caj.Seek(offset, origin); }
 		public override void SetLength(long value) { throw new NotSupportedException(); }
-		public override void Write(byte[] buffer, int offset, int count) { throw new NotSupportedException(); }
-		protected override void Dispose(bool disposing) { if (disposing) inner.Dispose(); base.Dispose(disposing); }
+		public override void Write(byte[] buffer, int offset, int count) { caj.Write(buffer, offset, count); }
+		public virtual void WriteByte(int value) { caj.WriteByte((byte)value); }
+		public void dm() { caj.Flush(); }
+		public virtual void Finish() { Close(); }
+		protected override void Dispose(bool disposing) { if (disposing && caj != null) caj.Dispose(); base.Dispose(disposing); }
 	}
 
 	/// <summary>A request body read from a file.</summary>
