@@ -145,6 +145,15 @@ namespace RssDataProvider
             }
             return text.ToString();
         }
+        public static string[] HH(string s, char separator) => s.Split(separator);
+        /// <summary>A URL-encoded value decoded ('+' a space).</summary>
+        public static string Xn(string s) => Uri.UnescapeDataString(s.Replace('+', ' '));
+        /// <summary>A value that was URL-encoded twice, decoded once more.</summary>
+        public static string AX(string s) => Xn(s);
+        public static string Ht(byte[] bytes, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes);
+        public static byte[] AF(string base64) => Convert.FromBase64String(base64);
+        /// <summary>The key of hidden data is built from bytes by a helper this build does not hold: none.</summary>
+        public static string Ap(byte[] keyBytes) => null;
         public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
         /// <summary>The index of a name in the names, case ignored, or -1.</summary>
         public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
