@@ -6,7 +6,7 @@ namespace SshTransport
 	using System.Collections.Generic;
 	using System.Text;
 
-	internal class MySqlDataAccess : IDataAccess, IBatchOperationMgr, IRelationalDataAccess
+	internal class MySqlDataAccess : IDataAccess, IBatchOperationMgr, IRelationalDataAccess, NativeDataAccess
 	{
 		private IDataConnection dataConnection;
 		private MySqlClientConnection connection;

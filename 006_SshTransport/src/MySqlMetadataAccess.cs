@@ -353,7 +353,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		IResultSet result;
 		if (!check)
 		{
-			result = new ResultSetWrapper(new ParameterCollection<ColumnMeta>(), (SqlStatement)statement, (ConnectionContext2)this.connection, (ResultSetContext)null);
+			result = new ResultSetWrapper(new ParameterCollection<ColumnMeta>(), (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 		}
 		else
 		{
@@ -673,7 +673,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			// A null row list becomes an empty one. This covers a recognized table that no branch
 			// produced rows for, and criteria that evaluated to false.
-			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<ColumnMeta>() : rows, (SqlStatement)statement, (ConnectionContext2)this.connection, (ResultSetContext)null);
+			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<ColumnMeta>() : rows, (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 			result = wrapper;
 		}
 		return result;

@@ -118,6 +118,28 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void TheMetadataTablesListTheTableAndItsColumns()
+        {
+            // A SELECT on sys_tables and sys_tablecolumns is answered by the metadata access from the server's lists.
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT TableName, TableType FROM sys_tables WHERE TableName = @t", "t", table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal(table, reader["TableName"]);
+                Assert.Equal("TABLE", reader["TableType"]);
+                Assert.False(reader.Read());
+            }
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ColumnName, IsKey FROM sys_tablecolumns WHERE TableName = @t", "t", table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal("id", reader["ColumnName"]);
+                Assert.Equal(true, reader["IsKey"]);
+                Assert.True(reader.Read());
+                Assert.Equal("name", reader["ColumnName"]);
+                Assert.False(reader.Read());
+            }
+        }
+
+        [Fact]
         public void ARolledBackTransactionLeavesNoRow()
         {
             handle.SetTransactionLevel((int)IsolationLevel.ReadCommitted);

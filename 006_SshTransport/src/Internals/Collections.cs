@@ -32,6 +32,29 @@ namespace SshTransport
 		public TItem Jh(int index) { return this[index]; }
 		public TItem[] T(Type type) { return ToArray(); }
 		public TItem[] r() { return ToArray(); }
+		public void K(ICollection<TItem> items) { AddRange(items); }
+		public RowCursor<TItem> i() { return new RowCursor<TItem>(this); }
+
+		/// <summary>The connection's property names (the engine's list) as this list.</summary>
+		public static implicit operator ParameterCollection<TItem>(global::ODataProvider.ValueList<TItem> items)
+		{
+			ParameterCollection<TItem> list = new ParameterCollection<TItem>();
+			foreach (TItem item in items) list.Add(item);
+			return list;
+		}
+	}
+
+	/// <summary>Walks a list: MoveNext, get_Current, Dispose.</summary>
+	internal sealed class RowCursor<T> : IDisposable
+	{
+		private readonly List<T> items;
+		private int index = -1;
+
+		public RowCursor(List<T> items) { this.items = items; }
+
+		public bool MoveNext() { return ++index < items.Count; }
+		public T get_Current() { return items[index]; }
+		public void Dispose() { }
 	}
 
 	/// <summary>
@@ -68,5 +91,8 @@ namespace SshTransport
 	internal class NameMap : Dictionary<string, string>
 	{
 		public NameMap() : base(StringComparer.OrdinalIgnoreCase) { }
+
+		public void w(string name, object value) { this[name] = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+		public int i() { return Count; }
 	}
 }

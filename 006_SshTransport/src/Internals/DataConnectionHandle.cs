@@ -11,7 +11,7 @@ namespace SshTransport
 	/// layers (made by CreateDataAccess) and runs statements and metadata requests through it. It
 	/// is the IDataConnection that the data-access layers read their settings from.
 	/// </summary>
-	internal abstract class DataConnectionHandle : IDataConnection
+	internal abstract partial class DataConnectionHandle : IDataConnection
 	{
 		private static int handleCount;
 

@@ -9,7 +9,7 @@ namespace SshTransport
 	/// The output parameters of a procedure result: f adds one, S finds one by name (-1 when
 	/// missing), X gives them as an array.
 	/// </summary>
-	internal sealed class ParameterCollection : List<SpParameterInfo>
+	internal sealed partial class ParameterCollection : List<SpParameterInfo>
 	{
 		public void f(SpParameterInfo parameter) { Add(parameter); }
 		public SpParameterInfo[] X() { return ToArray(); }
@@ -37,6 +37,9 @@ namespace SshTransport
 	/// </summary>
 	internal static class SqlTableParser
 	{
+		/// <summary>Whether an expression is a parameter placeholder.</summary>
+		public static bool E(SqlExpression expression) { return SqlValueExpression.IsParameter(expression); }
+
 		public static string[] y(SqlTokenizer tokenizer)
 		{
 			List<string> parts = new List<string>();

@@ -56,6 +56,40 @@ namespace SshTransport
 		public static string iK(string template, string[] args) { return args == null ? template : string.Format(template, args); }
 
 		/// <summary>Message of an exception.</summary>
+		/// <summary>Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); if not, its plain text goes to the buffer.</summary>
+		public static bool ig(string pattern, TextBuffer buffer)
+		{
+			if (pattern == null) return false;
+			StringBuilder text = new StringBuilder();
+			for (int i = 0; i < pattern.Length; i++)
+			{
+				char c = pattern[i];
+				if (c == '\\' && i + 1 < pattern.Length) { text.Append(pattern[++i]); continue; }
+				if (c == '%' || c == '_') return true;
+				text.Append(c);
+			}
+			if (buffer != null) { buffer.S(0); buffer.Ld(text.ToString()); }
+			return false;
+		}
+
+		/// <summary>The regular expression of a LIKE pattern ('%' any text, '_' one character, '\' escapes).</summary>
+		public static string mC(string pattern)
+		{
+			StringBuilder regex = new StringBuilder("^");
+			for (int i = 0; i < pattern.Length; i++)
+			{
+				char c = pattern[i];
+				if (c == '\\' && i + 1 < pattern.Length) regex.Append(System.Text.RegularExpressions.Regex.Escape(pattern[++i].ToString()));
+				else if (c == '%') regex.Append(".*");
+				else if (c == '_') regex.Append('.');
+				else regex.Append(System.Text.RegularExpressions.Regex.Escape(c.ToString()));
+			}
+			return regex.Append('$').ToString();
+		}
+
+		public static string[] ie(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
+		public static string mS(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+
 		public static string RK(Exception ex) { return ex == null ? "" : ex.Message; }
 
 		/// <summary>Stack trace of an exception.</summary>
@@ -174,6 +208,11 @@ namespace SshTransport
 		private string context;
 
 		public SerializationException(string context, string message) : base(message)
+		{
+			this.context = context;
+		}
+
+		public SerializationException(string context, string message, Exception inner) : base(message, inner)
 		{
 			this.context = context;
 		}

@@ -84,6 +84,9 @@ namespace SshTransport
 	/// <summary>The store's list (an ArrayList with Size and GetAt).</summary>
 	internal class ObjectList2 : ArrayList
 	{
+		public ObjectList2() { }
+		public ObjectList2(int capacity) : base(capacity) { }
+
 		public int Size() { return Count; }
 		public object GetAt(int index) { return this[index]; }
 	}

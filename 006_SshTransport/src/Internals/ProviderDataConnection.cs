@@ -41,8 +41,9 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The outermost data-access layer of a connection: every request goes to the executor's
-	/// MySqlDataAccess, which GetNext gives.
+	/// The outermost data-access layer of a connection: a SELECT on a metadata table (sys_*) and
+	/// the columns of one go to the metadata access (MySqlMetadataAccess); every other request goes
+	/// to the executor's MySqlDataAccess, which GetNext gives.
 	/// </summary>
 	internal sealed class DataAccess : IDataAccess
 	{
@@ -57,6 +58,12 @@ namespace SshTransport
 
 		private MySqlDataAccess Inner { get { return executor.GetDataAccess(); } }
 
+		private MySqlMetadataAccess metadata;
+
+		private MySqlMetadataAccess Metadata { get { return metadata ?? (metadata = new MySqlMetadataAccess(connection)); } }
+
+		private static bool IsMetadataTable(string table) { return table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase); }
+
 		public DbOption GetDbOption() { return Inner.GetDbOption(); }
 		public IDataAccess GetNext() { return Inner; }
 		public int GetIsolationLevel() { return Inner.GetIsolationLevel(); }
@@ -65,12 +72,17 @@ namespace SshTransport
 		public SchemaInfo[] GetSchemas(string catalog) { return Inner.GetSchemas(catalog); }
 		public TableInfo[] GetTables(string catalog, string schema, string table) { return Inner.GetTables(catalog, schema, table); }
 		public TableInfo[] GetViews(string catalog, string schema, string view) { return Inner.GetViews(catalog, schema, view); }
-		public ColumnInfo[] GetColumns(string catalog, string schema, string table) { return Inner.GetColumns(catalog, schema, table); }
+		public ColumnInfo[] GetColumns(string catalog, string schema, string table) { return IsMetadataTable(table) ? Metadata.GetColumns(catalog, schema, table) : Inner.GetColumns(catalog, schema, table); }
 		public IndexInfo[] GetIndexes(string catalog, string schema, string table) { return Inner.GetIndexes(catalog, schema, table); }
 		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return Inner.GetProcedures(catalog, schema, procedure); }
 		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return Inner.GetProcedureParameters(catalog, schema, procedure); }
 		public IResultSet PrepareQuery(SQLQuery sqlQuery) { return Inner.PrepareQuery(sqlQuery); }
-		public IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection commandParameters, int behavior) { return Inner.ExecuteQuery(sqlQuery, commandParameters, behavior); }
+		public IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection commandParameters, int behavior)
+		{
+			SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+			if (select != null && IsMetadataTable(select.GetTableName())) return Metadata.ExecuteQuery(sqlQuery, commandParameters, behavior);
+			return Inner.ExecuteQuery(sqlQuery, commandParameters, behavior);
+		}
 		public void TestConnection() { Inner.TestConnection(); }
 		public void Connect() { Inner.Connect(); }
 		public void Disconnect() { Inner.Disconnect(); }

@@ -35,10 +35,13 @@ namespace SshTransport
 		public object GetValue(int colIndex)
 		{
 			ColumnInfo[] columns = GetColumns();
-			return rows[current].hu(columns[colIndex].GetColumnName());
+			return ToColumnType(rows[current].Value(columns[colIndex].GetColumnName()), columns[colIndex]);
 		}
 
 		public object GetValue(int colIndex, int dataType) { return GetValue(colIndex); }
+
+		/// <summary>A value as its column gives it (the provider's rows hold them as they are).</summary>
+		protected virtual object ToColumnType(object value, ColumnInfo column) { return value; }
 	}
 
 	/// <summary>
@@ -57,10 +60,24 @@ namespace SshTransport
 	/// <summary>
 	/// The columns of a table or result.
 	/// </summary>
-	internal class ColumnInfoSet : TypedColumnSource<ColumnInfo>
+	internal class ColumnInfoSet : TypedColumnSource<ColumnInfo>, ColumnFilter
 	{
 		public ColumnInfoSet() { }
 		public ColumnInfoSet(ColumnInfo[] columns) : base(columns) { }
+
+		public ColumnInfo[] K() { return ToArray(); }
+		public void f(ColumnInfo column) { Add(column); }
+		public ColumnInfo c(int index) { return this[index]; }
+		public string H(int index) { return this[index].GetColumnName(); }
+
+		/// <summary>The place of a column by name (any case), -1 when there is none.</summary>
+		public int H(string name, string table) { return FindIndex(delegate(ColumnInfo c) { return PathHelpers.E(c.GetColumnName(), name); }); }
+
+		/// <summary>Keeps the columns whose field (SchemaName, TableName, ColumnName) matches the LIKE pattern.</summary>
+		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(ColumnInfo c) { return field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : c.GetColumnName(); }); }
+
+		/// <summary>Whether the column at the index is a key column (sys_tablecolumns with IsKey).</summary>
+		bool ColumnFilter.m(int index) { return this[index].GetIsKey(); }
 	}
 
 	/// <summary>

@@ -10,7 +10,14 @@ namespace SshTransport
 	{
 		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
-		public object hu(string name)
+		/// <summary>A value as text.</summary>
+		public string hu(string name)
+		{
+			object value = Value(name);
+			return value == null ? null : value as string ?? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+		}
+
+		public object Value(string name)
 		{
 			object value;
 			return values.TryGetValue(name, out value) ? value : null;
@@ -45,6 +52,28 @@ namespace SshTransport
 
 		public int f() { return rows.Count; }
 		public ColumnMeta K(int index) { return rows[index]; }
+
+		/// <summary>The fields of a record, in order (P takes a record under them).</summary>
+		public static readonly string[] u = Fields;
+
+		/// <summary>Adds a record of values under the fields.</summary>
+		public void P(string[] record, string[] fields)
+		{
+			ColumnMeta row = new ColumnMeta();
+			for (int i = 0; i < fields.Length && i < record.Length; i++) row.oo(fields[i], record[i]);
+			rows.Add(row);
+		}
+
+		/// <summary>Done adding: the list keeps no spare room.</summary>
+		public void U() { rows.TrimExcess(); }
+
+		/// <summary>The rows, as the metadata tables list them.</summary>
+		public ParameterCollection<ColumnMeta> X()
+		{
+			ParameterCollection<ColumnMeta> result = new ParameterCollection<ColumnMeta>();
+			result.AddRange(rows);
+			return result;
+		}
 	}
 
 	/// <summary>

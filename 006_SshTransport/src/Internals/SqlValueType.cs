@@ -20,6 +20,7 @@ namespace SshTransport
 		public const int LONG = ColumnInfo.DATA_TYPE_BIGINT;
 		public const int STRING = ColumnInfo.DATA_TYPE_VARCHAR;
 		public const int CLOB = 14;
+		public const EvdeFen.Sql.SqlValueType NULL = EvdeFen.Sql.SqlValueType.NULL;
 	}
 
 	/// <summary>

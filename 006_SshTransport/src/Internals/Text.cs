@@ -58,6 +58,7 @@ namespace SshTransport
 		public TextBuffer BC(string value) { builder.Append(value); return this; }
 		public TextBuffer BC(char value) { builder.Append(value); return this; }
 		public void S(int length) { builder.Length = length; }
+		public int K() { return builder.Length; }
 		public string r() { return builder.ToString(); }
 		public override string ToString() { return builder.ToString(); }
 	}
