@@ -11,6 +11,8 @@ namespace ceo190K {
 		public INb() { }
 		public INb(IEnumerable<T> items) : base(items) { }
 		public T FP(int index) { return this[index]; }
+		/// <summary>Inserts an entry at a place.</summary>
+		public void A(int index, T item) { Insert(index, item); }
 		public int f() { return Count; }
 		/// <summary>The entries as an array.</summary>
 		public T[] Q() { return ToArray(); }

@@ -32,9 +32,9 @@ namespace ceo190K {
 		public void nv(bool value) { positional = value; }
 		public bool ne() { return positional; }
 		public void nk(IOj places) { index = places; }
-		public object nc() { return index; }
+		public IOj nc() { return index; }
 		public void nz(IOH values) { row = values; }
-		public object nt() { return row; }
+		public IOH nt() { return row; }
 		/// <summary>Sets the value of a name at an index (0 is name#1).</summary>
 		public void ch(string name, string value, int at) {
 			yc(name + "#" + (at + 1), value);
@@ -74,6 +74,11 @@ namespace ceo190K {
 				count++;
 			}
 			return count;
+		}
+
+		/// <summary>Removes an attribute.</summary>
+		public void nP(string name) {
+			Remove(name);
 		}
 
 		public void Remove(string name) {

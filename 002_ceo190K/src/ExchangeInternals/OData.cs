@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The request builder of the OData layer: the column helpers its query translator calls.
 	/// </summary>
-	internal class VtN {
+	internal partial class VtN {
 		/// <summary>The name the service gives a column (its internal column name, else its name).</summary>
 		public static string m(ColumnInfo column) {
 			string name = "";
@@ -65,6 +65,22 @@ namespace ceo190K {
 				case ColumnInfo.DATA_TYPE_BIGINT: return "Edm.Int64";
 				case ColumnInfo.DATA_TYPE_BINARY: return "Edm.Binary";
 				default: return "Edm.String";
+			}
+		}
+
+		/// <summary>The data type of an EDM type (enums and other named types are strings).</summary>
+		public static int V(string edmType) {
+			switch (edmType ?? "") {
+				case "Edm.Double": case "Edm.Single": return ColumnInfo.DATA_TYPE_DOUBLE;
+				case "Edm.Decimal": return ColumnInfo.DATA_TYPE_DECIMAL;
+				case "Edm.Boolean": return ColumnInfo.DATA_TYPE_BOOLEAN;
+				case "Edm.Time": case "Edm.TimeOfDay": return ColumnInfo.DATA_TYPE_TIME;
+				case "Edm.Date": return ColumnInfo.DATA_TYPE_DATE;
+				case "Edm.DateTime": case "Edm.DateTimeOffset": return ColumnInfo.DATA_TYPE_TIMESTAMP;
+				case "Edm.Int32": case "Edm.Int16": case "Edm.Byte": case "Edm.SByte": return ColumnInfo.DATA_TYPE_INTEGER;
+				case "Edm.Int64": return ColumnInfo.DATA_TYPE_BIGINT;
+				case "Edm.Binary": return ColumnInfo.DATA_TYPE_BINARY;
+				default: return ColumnInfo.DATA_TYPE_VARCHAR;
 			}
 		}
 

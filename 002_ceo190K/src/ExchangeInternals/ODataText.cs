@@ -86,6 +86,29 @@ namespace ceo190K {
 		}
 	}
 
+	internal static partial class AL {
+		/// <summary>A qualified name's last part.</summary>
+		public static string fi(string name) {
+			int dot = Math.Max(name.LastIndexOf('.'), name.LastIndexOf('/'));
+			return dot < 0 ? name : name.Substring(dot + 1);
+		}
+
+		/// <summary>Whether a text is a whole number.</summary>
+		public static bool Mc(string value) {
+			long number;
+			return long.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out number);
+		}
+
+		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
+		public static void Oh(IrX input, string[] messagePaths, string[] codePaths) {
+			if (input.ns("messagepath") > 0) {
+				return;
+			}
+			foreach (string path in messagePaths) input.yq("messagepath", path);
+			foreach (string path in codePaths) input.yq("codepath", path);
+		}
+	}
+
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
 	internal static class bEK {
 		public static bool E(string value) {

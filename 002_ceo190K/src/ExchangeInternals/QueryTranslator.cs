@@ -99,5 +99,40 @@ namespace ceo190K {
 	/// <summary>Defaults of the OData layer: the aggregate functions a $apply takes.</summary>
 	internal static class Vtd {
 		public static string[] dcu = new string[] { "countdistinct", "average", "sum", "min", "max", "$count" };
+
+		/// <summary>
+		/// Whether $apply groupby (Y), aggregate (K) and search (G) are sent to the service: as the
+		/// ApplyTransformations setting says (All, Off, or a list naming aggregate), else as the
+		/// metadata of the service (or of its HTTPTestFile) announced.
+		/// </summary>
+		public static bool Y(IDataConnection connection, string url) {
+			string setting = connection.GetConnectionProperty("ApplyTransformations");
+			return !AL.fM(setting) ? Transformations(setting) : gEb.S(Source(connection, url));
+		}
+		public static bool K(IDataConnection connection, string url) {
+			string setting = connection.GetConnectionProperty("ApplyTransformations");
+			return !AL.fM(setting) ? Transformations(setting) : gEb.T(Source(connection, url));
+		}
+		public static bool G(IDataConnection connection, string url) {
+			string setting = connection.GetConnectionProperty("ApplyTransformations");
+			return !AL.fM(setting) ? Transformations(setting) : gEb.m(Source(connection, url));
+		}
+
+		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>
+		public static string[] Y(IDataConnection connection) {
+			string formulas = connection.GetConnectionProperty("AggregationFormulas");
+			return AL.fM(formulas) ? dcu : AL.mm(formulas, true);
+		}
+
+		private static string Source(IDataConnection connection, string url) {
+			string file = connection.GetConnectionProperty("HTTPTestFile");
+			return AL.fM(file) ? url : file;
+		}
+
+		private static bool Transformations(string value) {
+			if (AL.tS(value, "All")) return true;
+			if (AL.tS(value, "Off")) return false;
+			return value.ToLower().Contains("aggregate");
+		}
 	}
 }

@@ -1,0 +1,136 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
+	internal static partial class ms {
+		private static Nb Connection(IKd context) {
+			return (Nb)context.nn("connection");
+		}
+
+		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
+		public static TableInfo p(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
+			foreach (TableInfo info in connection.GetTables(catalog, schema, null)) {
+				if (ItW.I(info.GetTableName(), table)) return info;
+			}
+			foreach (TableInfo info in connection.GetViews(catalog, schema, null)) {
+				if (ItW.I(info.GetTableName(), table)) return info;
+			}
+			if (strict) {
+				throw ODataResources.CreateError("ODataQuery", "Unable to find the table {0}.", table);
+			}
+			return null;
+		}
+
+		public static TableInfo Y(IKd context, string table, bool strict) {
+			Nb connection = Connection(context);
+			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
+		}
+
+		/// <summary>The columns of a table.</summary>
+		public static ColumnInfo[] j(IDataConnection connection, string table) {
+			return connection.GetColumns(null, null, table);
+		}
+
+		public static CP p(IDataConnection connection, string table) {
+			return new CP(j(connection, table));
+		}
+
+		public static CP u(IDataConnection connection, string catalog, string schema, string table) {
+			return new CP(connection.GetColumns(catalog, schema, table));
+		}
+
+		public static ColumnInfo[] X(IKd context, string catalog, string schema, string table) {
+			return Connection(context).GetColumns(catalog, schema, table);
+		}
+
+		public static CP J(IKd context, string catalog, string schema, string table) {
+			return new CP(X(context, catalog, schema, table));
+		}
+
+		/// <summary>The value the criteria gives a column (column = value), or null.</summary>
+		public static string Tv(SqlConditionNode criteria, string column) {
+			if (criteria == null) return null;
+			foreach (SqlExpression value in u(criteria, column)) {
+				if (value != null && value.IsEvaluatable()) {
+					return value.Evaluate().GetValueAsString(null);
+				}
+			}
+			return null;
+		}
+
+		/// <summary>The values the criteria gives a column (= or IN).</summary>
+		public static void D(SqlConditionNode criteria, INb<string> values, string column) {
+			foreach (SqlExpression value in u(criteria, column)) {
+				if (value != null && value.IsEvaluatable()) {
+					values.Add(value.Evaluate().GetValueAsString(null));
+				}
+			}
+		}
+
+		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
+		public static void TG(IrX row, SqlCollection<SqlColumn> columns) {
+			IOj places = row.nc();
+			if (places == null || columns == null) return;
+			foreach (SqlColumn column in columns) {
+				if (!(column is SqlFormulaColumn)) continue;
+				string name = column.GetColumnName();
+				string alias = column.GetAlias();
+				if (!AL.fM(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
+					places.j(alias, places.p(name));
+				}
+			}
+		}
+	}
+
+	/// <summary>Takes the token of the next page of a query.</summary>
+	internal interface LV {
+		void UM(string token);
+	}
+
+	/// <summary>
+	/// A page provider that pages by offset ("size|cdataoffset=offset" tokens): Q says whether
+	/// it has started, r sets the page size, UM takes the next token.
+	/// </summary>
+	internal class LO : LV {
+		internal bool started = false;
+		internal int size = 1000;
+		internal string token = null;
+
+		public void Q(bool value) { started = value; }
+		public void r(int pageSize) { size = pageSize; }
+		public void UM(string next) { token = next; }
+
+		/// <summary>The offset a token names; the page size it names goes to size[0] (1000 when it names none).</summary>
+		public static int W(string next, int[] size) {
+			size[0] = 1000;
+			int bar = next.IndexOf('|');
+			if (bar > 0) {
+				size[0] = AL.tm(next.Substring(0, bar), 1000);
+				next = next.Substring(bar + 1);
+			}
+			int eq = next.IndexOf('=');
+			return AL.tm(eq >= 0 ? next.Substring(eq + 1) : next, 0);
+		}
+	}
+
+	/// <summary>A page provider that follows the service's next links one after the other.</summary>
+	internal class Fs : LV {
+		internal string token = null;
+		public void UM(string next) { token = next; }
+	}
+
+	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
+	internal class Vjz : VjX, IW {
+		public void R(IKd context) {
+			this.C = new Vzt(context);
+			this.H(context);
+			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Reads the entities of an OData URL.'><input name='url' desc='The URL to read.' /><input name='urltype' desc='search, id, entityhref or direct.' /></mirorel:info>";
+		}
+	}
+}

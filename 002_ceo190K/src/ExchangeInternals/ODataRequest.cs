@@ -1,0 +1,315 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>
+	/// The request builder of the OData layer, its instance side: L takes the operation's context,
+	/// input (w, with the error paths of a response), connection (ddd) and its settings (service URL
+	/// X, id URLs dda, ETags ddb, the select list q, CSRF tokens ddl, the server time zone ddg, the
+	/// date formats f, I and Q, the OData version W); it builds key predicates (l) and publishes each
+	/// row a response gave (i) under the names of the table's columns (o).
+	/// </summary>
+	internal partial class VtN {
+		protected internal IKd dcy = null;
+		protected internal IrX w = null;
+		protected internal Nb ddd = null;
+		protected internal string X = "";
+		protected internal bool dda = false;
+		protected internal bool ddb = true;
+		protected internal bool q = true;
+		protected internal bool ddl = false;
+		protected internal string ddg = null;
+		/// <summary>Whether the query translator sends the whole criteria of a navigation (Vjs.Pm).</summary>
+		protected internal bool ddj = false;
+		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
+		protected internal bool dcz = false;
+		private string dateFormat = "yyyy-MM-dd";
+		private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
+		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
+
+		protected internal void L(IKd context) {
+			dcy = context;
+			w = new IrX();
+			AL.OW(context.qa(), w, false);
+			AL.Oh(w, gEE.r, gEE.g);
+			ddd = (Nb)context.nn("connection");
+			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
+			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
+			if (!AL.fM(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
+			if (!AL.fM(ddd.GetConnectionProperty("ServerTimeZone"))) {
+				ddg = ddd.GetConnectionProperty("ServerTimeZone");
+				w.yh("convertToTimezone", ddg);
+			}
+			w.yh("datetimeoffsetformat", dateTimeOffsetFormat);
+			w.yh("datetimeformat", dateTimeFormat);
+			w.yh("dateformat", dateFormat);
+			if (AL.fM(X)) {
+				X = ddd.GetConnectionProperty("Url") ?? "";
+				if (X.Length > 0 && !X.EndsWith("/")) {
+					X += "/";
+				}
+			}
+			dda = ddd.eP("useidurl", dda);
+			ddb = ddd.eP("useetags", ddb);
+			q = !ddd.eP("ExcludeSelect", false);
+			ddl = ddd.eP("UseCSRFToken", ddl);
+		}
+
+		protected internal string f() { return dateFormat; }
+		protected internal string I() { return dateTimeFormat; }
+		protected internal string Q() { return dateTimeOffsetFormat; }
+
+		/// <summary>The OData version: the connection's ODataVersion (unless AUTO), else the one detected, else what the service's metadata said, else 3.0.</summary>
+		protected internal string GetODataVersion() {
+			string version = ddd.GetConnectionProperty("ODataVersion");
+			if (!AL.fM(version) && !version.ToUpper().Equals("AUTO")) return version;
+			version = ddd.GetConnectionProperty("_DetectedODataVersion");
+			if (!AL.fM(version)) return version;
+			string source = AL.tN(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
+			version = gEb.r(source);
+			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
+		}
+
+		protected internal double W() {
+			return AL.T(GetODataVersion(), 3, CultureInfo.InvariantCulture);
+		}
+
+		protected internal void S(IrX state) {
+			state.yh("odataversion", GetODataVersion());
+		}
+
+		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
+		protected internal void T(IrX state, TableInfo table) {
+			string format = AL.tN(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
+			if (!AL.fM(format)) {
+				state.yh("format", format);
+			}
+		}
+
+		/// <summary>
+		/// The key predicate of an entity: with id URLs the row's id; else href(key) or
+		/// href(name=key,...) of the key columns, their values from the row or the value given.
+		/// </summary>
+		protected internal virtual string l(INq<string, Vzz> columns, TableInfo table, double version, bool ignoreId, IrX row, string value) {
+			ItP builder = new ItP();
+			string href = table.GetExtraInfo("other:TableHref");
+			if (dda && !ignoreId && row != null) {
+				return row.nX("id");
+			}
+			List<string[]> keys = new List<string[]>();
+			if (columns != null) {
+				foreach (object key in columns.Keys) {
+					Vzz column = columns.E((string)key);
+					if (!column.IsKey) continue;
+					string name = AL.tN(column.f, column.A);
+					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
+					keys.Add(new string[] { name, AL.tN(column.h, Q(column.dgd)), literal });
+				}
+			} else if (row != null) {
+				foreach (ColumnInfo column in ms.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+					if (!AL.tH(column.GetExtraInfo("other:internalkey"), false)) continue;
+					string name = AL.tN(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
+					keys.Add(new string[] { name, AL.tN(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
+				}
+			}
+			foreach (string[] key in keys) {
+				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
+				string literal = gEd.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
+				builder.lq(builder.T() == 0 ? href + "(" : ",");
+				builder.lq(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
+			}
+			if (builder.T() > 0) {
+				builder.lq(")");
+			}
+			return builder.ToString();
+		}
+
+		/// <summary>
+		/// Publishes a row the response gave: its values with the names of the table's columns
+		/// (aliases; on the last row, as the rows share their column places), the server's dates in
+		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
+		/// </summary>
+		protected internal virtual void i(IrX row, bool remap, INq<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, INq<string, string> extras, INb<string> dateTimeColumns) {
+			IrX output = dcy.qX();
+			if (row.ne()) {
+				output.nv(true);
+				output.nk((IOj)row.nc());
+				output.nz((IOH)row.nt());
+			} else {
+				foreach (string name in row.nO()) {
+					output.yc(name, row.nX(name));
+				}
+			}
+			IOj places = (IOj)output.nc();
+			if (remap && places != null) {
+				foreach (object entry in aliases.Keys) {
+					string key = (string)entry;
+					string alias = aliases.E(key);
+					if (places.ContainsKey(alias)) continue;
+					foreach (string prefix in new string[] { "content_properties_", "properties_", "d_results_", "value_", "" }) {
+						if (places.ContainsKey(prefix + key)) {
+							places.j(alias, places.p(prefix + key));
+							break;
+						}
+					}
+				}
+				string root = AL.fM(rootName) ? null : rootName.ToLower();
+				foreach (string name in places.Keys()) {
+					string[] prefixes = root != null
+						? new string[] { root + "_results_", root + "_", "link_inline_feed_entry_content_properties_", "link_inline_entry_content_properties_", "link_inline_feed_entry_properties_", "link_inline_entry_properties_" }
+						: new string[] { "d_results_", "d_", "content_properties_", "properties_" };
+					foreach (string prefix in prefixes) {
+						if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && !places.ContainsKey(name.Substring(prefix.Length))) {
+							places.j(name.Substring(prefix.Length), places.p(name));
+							break;
+						}
+					}
+				}
+			}
+			foreach (string name in dateTimeColumns) {
+				string text = output.nX(name);
+				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
+					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
+					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
+					((IOH)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+				}
+			}
+			if (!(count >= maxRows && maxRows > 0)) {
+				foreach (object key in extras.Keys) {
+					dcy.Ul((string)key, extras.E((string)key));
+				}
+				if (!AL.fM(nextLink) && hasMore) {
+					dcy.Ul("rows@next", count + "|" + nextLink);
+				}
+			}
+			dcy.qP();
+		}
+
+		/// <summary>The names a response gives the table's columns (their internal names, '.' and '/' as '_', lower case), with the column each stands for; the ETag as etag.</summary>
+		public virtual INq<string, string> o(ColumnInfo[] columns, bool skipEtag) {
+			INq<string, string> aliases = new INq<string, string>();
+			if (ddb) {
+				aliases.tk("_@etag", "etag");
+				aliases.tk("entry:entry_etag", "etag");
+				aliases.tk("odata.etag", "etag");
+			}
+			foreach (ColumnInfo column in columns) {
+				string name = column.GetExtraInfo("other:internalcolumnname");
+				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.tH(column.GetExtraInfo("other:isnavigation"), false)) continue;
+				name = name.Replace(".", "_").Replace("/", "_");
+				if (ItW.I(name, column.GetColumnName())) continue;
+				name = name.ToLower();
+				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
+				aliases.tk(name, column.GetColumnName().ToLower());
+			}
+			return aliases;
+		}
+
+		/// <summary>The SQL type name of a data type.</summary>
+		public static string Q(int dataType) {
+			return dm.tz(dataType);
+		}
+
+		/// <summary>A name cut to 127 characters.</summary>
+		public static string bL(string text) {
+			return text.Length <= 127 ? text : ItW.V(text, 0, 127);
+		}
+
+		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
+		public static string A(string baseUrl, string tableName, IKd context, bool strict) {
+			string url = baseUrl + tableName;
+			TableInfo table = ms.Y(context, tableName, strict);
+			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
+			if (!AL.fM(href)) {
+				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;
+			}
+			return url;
+		}
+
+		/// <summary>
+		/// Whether a navigation query lacks the key of its parent (so the parent's set is read with
+		/// $expand): each parent key column goes into keys; without SupportsExpand a missing key is an error.
+		/// </summary>
+		public static bool N(ColumnInfo[] columns, IDataConnection connection, INq<string, Vzz> keys, SqlQueryStatement statement, bool enabled) {
+			if (!enabled) {
+				return false;
+			}
+			bool supportsExpand = AL.tH(connection.GetConnectionProperty("SupportsExpand"), true);
+			foreach (ColumnInfo column in columns) {
+				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
+				Vzz key = new Vzz(column);
+				key.IsKey = true;
+				keys.tk(key.Name, key);
+				if (AL.fM(ms.Tv(statement.GetCriteria(), key.Name))) {
+					if (!supportsExpand) {
+						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
+					}
+					return true;
+				}
+			}
+			return false;
+		}
+
+		/// <summary>The next page a response names in its headers (the request's header names and values, as name=value on the full URL).</summary>
+		public static string L(IrX request, IrX response) {
+			ItP query = new ItP();
+			string url = "";
+			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
+				string responseValue = response.nX("responseheader:value#" + r);
+				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
+					if (!ItW.I(responseValue, request.nX("odata:header_name#" + h))) continue;
+					string headerValue = request.nX("odata:header_value#" + h);
+					if (AL.fM(headerValue)) {
+						query.E(0);
+						break;
+					}
+					query.lq(query.T() > 0 ? "&" : "").lq(response.nX("responseheader:name#" + r)).lq("=").lq(AL.ff(headerValue));
+				}
+			}
+			if (query.T() > 0) {
+				url = request.nX("fullurl");
+				string first = response.nX("responseheader:name#1");
+				if (url.Contains(first)) url = ItW.V(url, 0, url.IndexOf(first));
+				if (!url.EndsWith("?") && !url.EndsWith("&")) url += url.Contains("?") ? "&" : "?";
+				url += query.ToString();
+			}
+			return url;
+		}
+
+		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
+		public static void S(bool refresh, Nb connection, IrX response) {
+			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
+				return;
+			}
+			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
+				string name = response.nX("odata:header_name#" + index);
+				string value = response.nX("odata:header_value#" + index);
+				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && ItW.I(name, "X-CSRF-Token")) {
+					connection.SetConnectionProperty("_sapcsrftoken", value);
+				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && ItW.I(name, "cookies")) {
+					connection.SetConnectionProperty("_sapcookie", value);
+				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (ItW.I(name, "OData-Version") || ItW.I(name, "DataServiceVersion"))) {
+					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? ItW.V(value, 0, value.IndexOf(';')) : value);
+				}
+			}
+		}
+
+		/// <summary>The entity type of a name in a schema (by namespace or alias).</summary>
+		public static VzX Z(gEs schema, string name) {
+			if (schema.B.ContainsKey(name)) {
+				return schema.B.E(name);
+			}
+			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
+				string shortName = ItW.V(name, schema.C.Length + 1);
+				return schema.B.E(schema.I + "." + shortName);
+			}
+			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
+				string shortName = ItW.V(name, schema.I.Length + 1);
+				return AL.fM(schema.C) ? null : schema.B.E(schema.C + "." + shortName);
+			}
+			return null;
+		}
+	}
+}
