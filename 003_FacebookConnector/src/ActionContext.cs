@@ -6,6 +6,11 @@ namespace FacebookConnector
     internal interface ActionContext
     {
         ColumnInfo GetInput();
+        /// <summary>
+        /// The operations call an input by name Bm (GetValue) and the input row FH (GetInput).
+        /// </summary>
+        string Bm(string str);
+        ColumnInfo FH();
         ColumnInfo GetOutput();
         ColumnInfo GetSettings();
         int GetInt(string str);

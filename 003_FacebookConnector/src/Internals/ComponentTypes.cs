@@ -50,10 +50,6 @@ namespace FacebookConnector
 		protected internal static int f;
 	}
 
-	/// <summary>A key a connection or stream is signed with.</summary>
-	internal class SigningKey
-	{
-	}
 
 	/// <summary>An error a component reports to its listener (OnError, OnClose, OnTimeout, SetError).</summary>
 	internal class ProviderException : ConnectorException

@@ -196,6 +196,22 @@ namespace FacebookConnector
 			text.Length = length;
 		}
 
+		/// <summary>The length (D); V removes the characters from start to end.</summary>
+		public int D()
+		{
+			return text.Length;
+		}
+
+		public void V(int start, int end)
+		{
+			text.Remove(start, end - start);
+		}
+
+		internal char CharAt(int index)
+		{
+			return text[index];
+		}
+
 		public override string ToString()
 		{
 			return text.ToString();
@@ -322,6 +338,12 @@ namespace FacebookConnector
 		public static bool V(string a, string b)
 		{
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>The character at a place of a text builder, as a string (D).</summary>
+		public static string D(SqlBuilder text, int index)
+		{
+			return text.CharAt(index).ToString();
 		}
 	}
 

@@ -227,7 +227,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Java-style string helpers: u is Substring(start, end), V Substring(start), C equality without case.</summary>
-	internal static class StringHelper
+	internal static partial class StringHelper
 	{
 		/// <summary>Whether a text is null or empty (Df).</summary>
 		public static bool Df(string value)
