@@ -27,7 +27,20 @@ namespace ODataProvider
 			this.contentType = Get("contenttype");
 			this.authorization = Get("authorization");
 			this.cookies = Get("cookies");
+			// header:name#/header:value# pairs and header:NAME inputs are sent as headers, cookie:NAME inputs as cookies.
+			for (int i = 0; i < this.item.DM("header:name#"); i++) this.headers.s(this.item.AC("header:name#", i), this.item.AC("header:value#", i) ?? "");
+			foreach (string name in this.item.Dw())
+			{
+				if (name.StartsWith("header:", StringComparison.OrdinalIgnoreCase) && !name.EndsWith("#")) this.headers.s(name.Substring(7), Get(name));
+				else if (name.StartsWith("cookie:", StringComparison.OrdinalIgnoreCase) && !name.EndsWith("#"))
+				{
+					if (this.cookieInputs == null) this.cookieInputs = new StringDictionary<string, string>();
+					this.cookieInputs[name.Substring(7)] = Get(name);
+				}
+			}
 		}
+
+		private StringDictionary<string, string> cookieInputs;
 
 		private string Get(string name) { return this.item.Dk(name); }
 
@@ -104,13 +117,13 @@ namespace ODataProvider
 			return names;
 		}
 
-		/// <summary>Free-form settings of the connection ("name=value", one per line of "other").</summary>
+		/// <summary>Internal settings of the connection ("name=value", the internalconfig# inputs).</summary>
 		public ValueList<string> c()
 		{
-			string value = Get("other");
-			if (StringHelper.GD(value)) return null;
+			int count = this.item.DM("internalconfig#");
+			if (count == 0) return null;
 			ValueList<string> settings = new ValueList<string>();
-			foreach (string line in value.Split(new char[] { '\r', '\n', ';' }, StringSplitOptions.RemoveEmptyEntries)) settings.Add(line.Trim());
+			for (int i = 0; i < count; i++) settings.Add(this.item.AC("internalconfig#", i));
 			return settings;
 		}
 
@@ -142,7 +155,7 @@ namespace ODataProvider
 		public string pf() { return Get("useragent"); }
 
 		/// <summary>The SSL settings: server certificate, client certificate store, type, password, subject.</summary>
-		public string ec() { return Get("sslservercert"); }
+		public string ec() { return Get("sslcert"); }
 		public string ei() { return Get("sslclientcert"); }
 		public string eR() { return Get("sslclientcerttype"); }
 		public string ev() { return Get("sslclientcertpassword"); }
@@ -166,8 +179,8 @@ namespace ODataProvider
 		public string ML() { return Get("referer"); }
 		/// <summary>The local host the connection binds to.</summary>
 		public string G() { return Get("localhost"); }
-		/// <summary>The Cookie headers the item gives (name to value).</summary>
-		public StringDictionary<string, string> j() { return null; }
+		/// <summary>The cookies the cookie:NAME inputs give (name to value), or null.</summary>
+		public StringDictionary<string, string> j() { return this.cookieInputs; }
 		/// <summary>The content type that error responses are read as (empty: the response's).</summary>
 		public string Me() { return Get("errorcontenttype"); }
 
@@ -842,6 +855,9 @@ namespace ODataProvider
 	{
 		/// <summary>Sets the item at the index.</summary>
 		public static void i<T>(this ItemCollection<T> list, T value, int index) { list[index] = value; }
+
+		/// <summary>The index of the character at or after the start in the buffer's text, or -1.</summary>
+		public static int kk(this ByteBuffer buffer, char c, int start) { return buffer.l().IndexOf(c, start); }
 
 		/// <summary>Appends a part of the bytes.</summary>
 		public static void r(this ByteBuffer buffer, byte[] data, int offset, int length)

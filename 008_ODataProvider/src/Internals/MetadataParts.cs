@@ -451,6 +451,9 @@ namespace ODataProvider
 
 	internal static partial class ColumnInfoFactory
 	{
+		/// <summary>The data type of a type name.</summary>
+		public static int a(string typeName) { return TypeNameMapper.Code(typeName); }
+
 		/// <summary>
 		/// A column of a metadata table: its place, size (a number in text), type name, key and
 		/// read-only flags, and the extra info given as name=value pairs.

@@ -82,12 +82,17 @@ namespace ODataProvider
 
 		public FileProbe(string path) { this.path = path; }
 
-		/// <summary>Creates the file, empty.</summary>
+		/// <summary>Creates a new empty temporary file in the folder (the system's when none is given).</summary>
 		public static FileProbe a(string path)
 		{
-			File.Create(path).Close();
-			return new FileProbe(path);
+			string folder = string.IsNullOrEmpty(path) ? Path.GetTempPath() : path;
+			string file = Path.Combine(folder, Path.GetRandomFileName());
+			File.Create(file).Close();
+			return new FileProbe(file);
 		}
+
+		/// <summary>The path of the file.</summary>
+		public string W() { return this.path; }
 
 		/// <summary>Opens a file.</summary>
 		public static Stream Open(string path, FileMode mode, FileAccess access, FileShare share) { return new FileStream(path, mode, access, share); }

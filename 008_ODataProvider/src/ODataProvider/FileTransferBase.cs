@@ -11,15 +11,36 @@ namespace ODataProvider
 		/// <summary>The progress of the request (0) and of the response (1).</summary>
 		protected internal TransferProgress[] R = new TransferProgress[] { new TransferProgress(), new TransferProgress() };
 
-		/// <summary>The stream an upload reads from (eao) or a download writes to (eal), when given.</summary>
+		/// <summary>
+		/// The streams of a transfer, when given: the list item client uploads from eao; the
+		/// document client downloads into eao and uploads from eal.
+		/// </summary>
 		protected internal ByteStream eao;
 		protected internal ByteStream eal;
 
-		/// <summary>The local file an upload reads from.</summary>
+		/// <summary>The local file of a transfer: a list item upload reads it, a document download writes it.</summary>
 		protected internal string uploadFile = "";
 
-		/// <summary>Sets the local file an upload reads from.</summary>
+		/// <summary>The local file sent after the body of a POST (a document upload over RPC).</summary>
+		protected internal string attachedFile = "";
+
+		/// <summary>Whether the streams are closed when a transfer ends.</summary>
+		protected internal bool dyq;
+
+		/// <summary>Sets the local file of a transfer.</summary>
 		public void s(string path) { this.uploadFile = path ?? ""; }
+
+		/// <summary>Sets the local file sent after the body of a POST.</summary>
+		public void b(string path) { this.attachedFile = path ?? ""; }
+
+		/// <summary>Sets the stream an upload reads from (eal).</summary>
+		public void j(ByteStream stream) { this.eal = stream; }
+
+		/// <summary>Sets the stream a download writes to (eao).</summary>
+		public void N(ByteStream stream) { this.eao = stream; }
+
+		/// <summary>Whether action 1 downloads (a GET into the stream or the local file) rather than uploads.</summary>
+		protected virtual bool Downloads() { return false; }
 
 		public FileTransferBase() { }
 

@@ -9,6 +9,8 @@ namespace ODataProvider
 
 		public ItemCollection(IEnumerable<T> items) : base(items) { }
 
+		public ItemCollection(int capacity) : base(capacity) { }
+
 		/// <summary>The number of entries.</summary>
 		public int r() { return this.Count; }
 

@@ -254,6 +254,14 @@ namespace ODataProvider
 		{
 			if (action == 1)
 			{
+				if (this.Downloads())
+				{
+					this.Send("GET");
+					if (this.eao != null) this.eao.gI(this.transferredData, 0, this.transferredData.Length);
+					else if (this.uploadFile.Length > 0) System.IO.File.WriteAllBytes(this.uploadFile, this.transferredData);
+					if (this.dyq && this.eao != null) this.eao.Close();
+					return;
+				}
 				if (this.eao != null || this.uploadFile.Length > 0)
 				{
 					this.method = 3;
@@ -445,6 +453,15 @@ namespace ODataProvider
 				if (hasBody)
 				{
 					byte[] body = this.postData ?? MimeContext.l;
+					if (this.attachedFile.Length > 0 || (verb == "POST" && this.eal != null))
+					{
+						MemoryStream whole = new MemoryStream();
+						whole.Write(body, 0, body.Length);
+						if (this.attachedFile.Length > 0) { byte[] file = System.IO.File.ReadAllBytes(this.attachedFile); whole.Write(file, 0, file.Length); }
+						else { byte[] chunk = new byte[8192]; int n; while ((n = this.eal.gC(chunk, 0, chunk.Length)) > 0) whole.Write(chunk, 0, n); }
+						body = whole.ToArray();
+						this.attachedFile = "";
+					}
 					this.R[0].Total = body.Length;
 					request.ContentLength = body.Length;
 					using (Stream output = request.GetRequestStream()) output.Write(body, 0, body.Length);

@@ -1171,6 +1171,9 @@ namespace ODataProvider
 			}
 		}
 
+		/// <summary>Action 1 of the document client is a download.</summary>
+		protected override bool Downloads() { return true; }
+
 		private void TransformFile(string fileName, bool encrypt)
 		{
 			TransformStream(fileName, encrypt, (ByteStream)null);

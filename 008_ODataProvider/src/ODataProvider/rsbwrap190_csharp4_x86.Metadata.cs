@@ -1,0 +1,87 @@
+namespace ODataProvider {
+using System;
+
+// The metadata model of the REST path (tables, columns, option groups, response envelopes),
+// moved out of rsbwrap190_csharp4_x86.cs, whose other classes stay out of the build.
+
+internal class OptionGroup {
+	internal StringDictionary<string,string> Options=new StringDictionary<string,string>();
+	internal ItemCollection<string> Names=null;
+}
+internal class ResponseEnvelope {
+	internal string Name="";
+	internal ItemCollection<NameValueEntry> Entries=new ItemCollection<NameValueEntry>(2);
+	internal QueryPart Context=null;
+	internal ResponseEnvelope()
+	{
+		Context=new QueryPart(this);
+	}
+}
+internal class NameValueEntry {
+	internal string Name="";
+	internal string Value="";
+	internal string Source="";
+}
+internal class TableDefinition {
+	internal string Name="";
+	internal string Schema="";
+	internal string Alias="";
+	internal ItemCollection<SortInfo> Columns=new ItemCollection<SortInfo>();
+}
+internal class TableSchema {
+	internal bool IsReadOnly=false;
+	internal string Name="";
+	internal string Description="";
+	internal string Path="";
+	internal ItemCollection<OptionGroup> Groups=null;
+	internal ItemCollection<string> Keys=new ItemCollection<string>();
+	internal ItemCollection<SortInfo> Columns=new ItemCollection<SortInfo>();
+	internal StringDictionary<string,SortInfo> ColumnMap=new StringDictionary<string,SortInfo>();
+	internal StringDictionary<string,string> Properties=new StringDictionary<string,string>();
+	internal ItemCollection<SortableEntry> Relations=new ItemCollection<SortableEntry>();
+}
+internal class ColumnInfo3:System.Collections.IComparer {
+	public int Compare(object x, object y)
+	{
+		int result=string.Compare(((ColumnInfo3)x).Name,((ColumnInfo3)y).Name,System.StringComparison.OrdinalIgnoreCase);
+		return result;
+	}
+	internal string Caption="";
+	internal TableSchema Parent=null;
+	internal string Name="";
+	internal bool IsHidden=false;
+	internal StringDictionary<string,string> Attributes=new StringDictionary<string,string>();
+}
+internal class Int32ColumnDefinition:TableDefinition {
+	internal string TypeName="Edm.Int32";
+	internal bool IsNullable=false;
+}
+internal class TableInfo2:System.Collections.IComparer {
+	public int Compare(object x, object y)
+	{
+		int result=string.Compare(((TableInfo2)x).Name,((TableInfo2)y).Name,System.StringComparison.OrdinalIgnoreCase);
+		return result;
+	}
+	internal string Name="";
+	internal string Schema="";
+	internal string Catalog="";
+	internal string Description="";
+	internal string Path="";
+	internal bool IsView=false;
+	internal bool IsReadOnly=false;
+	internal bool IsHidden=false;
+	internal bool IsSystem=false;
+	internal bool IsTemporary=false;
+	internal ItemCollection<ColumnMetadata2> Columns=new ItemCollection<ColumnMetadata2>();
+}
+internal class ColumnMetadata2 {
+	internal string Name="";
+	internal string Text="";
+	internal string Kind="";
+	internal bool IsKey=false;
+	internal int Precision=-1;
+	internal int Scale=-1;
+	internal int MaxLength=-1;
+	internal int Position=-1;
+}
+}
