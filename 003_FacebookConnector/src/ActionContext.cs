@@ -11,6 +11,11 @@ namespace FacebookConnector
         /// </summary>
         string Bm(string str);
         ColumnInfo FH();
+        /// <summary>
+        /// Ba sets an output value (SetValue) and Fl pushes the output row.
+        /// </summary>
+        void Ba(string str, string str2);
+        void Fl();
         ColumnInfo GetOutput();
         ColumnInfo GetSettings();
         int GetInt(string str);

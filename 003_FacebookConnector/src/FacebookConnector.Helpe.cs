@@ -3,6 +3,7 @@ namespace FacebookConnector {
 	/// Produces the address a user visits to grant the app access; no request is sent here.
 	/// </summary>
 	internal class AuthorizationUrlGenerator : IOperation {
+		public string GetDescription() { return GetInputDescription(); }
 		public string GetInputDescription() {
 			var sb = new SqlBuilder();
 			sb.Fg("<mirorel:info desc='Generate user authorization url.'>");

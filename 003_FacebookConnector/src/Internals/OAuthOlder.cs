@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
@@ -187,6 +188,24 @@ namespace FacebookConnector
 				}
 			}
 			return values;
+		}
+	}
+
+	/// <summary>The OAuth steps of the older operations: s writes the authorization URL of the settings (as AuthFlow.A does).</summary>
+	internal static class OAuthExchange
+	{
+		public static string s(OAuthSettings settings, ActionContext context, bool withClient)
+		{
+			OAuthRequest request = new OAuthRequest();
+			request.ClientId = settings.ClientId();
+			request.Callback = settings.CallbackUrl();
+			request.l(settings.authorizeUrl2());
+			request.V(settings.Version());
+			foreach (KeyValuePair<string, object> pair in settings.Params())
+			{
+				request.rc().O(pair.Key, pair.Value);
+			}
+			return AuthFlow.A(request, null, withClient);
 		}
 	}
 }
