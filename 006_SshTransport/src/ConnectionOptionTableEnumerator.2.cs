@@ -2,7 +2,6 @@ using System;
 
 namespace SshTransport {
   partial class ConnectionOptionTableEnumerator : System.Collections.IEnumerator {
-    int position;
     int nextPosition;
   public bool MoveNext() {
     if (FindNext()) {
@@ -65,8 +64,8 @@ namespace SshTransport {
     value = values[(position + 11)];
     return value;
   }
-  readonly string[] values;
-  bool includeAll;
+  string[] values { get { return fallbacks; } }
+  bool includeAll { get { return isDone; } }
   bool FindNext() {
     if (null != values) {
       // Records are twelve strings wide; the scan starts one record past the current one, and a
