@@ -1,4 +1,5 @@
 using System;
+using JsonWriterSink = RssDataProvider.ConfigSource;
 
 namespace RssDataProvider
 {
@@ -94,7 +95,7 @@ namespace RssDataProvider
 				{
 					while (it.MoveNext())
 					{
-						string temp = it.get_Current();
+						string temp = it.Current;
 						string formatted = XmlStreamBase.NormalizePath(temp, true);
 						// Checking for > 0 skips a protector at index 0, but normalized paths
 						// always begin with '/', so this does not miss one.

@@ -19,6 +19,16 @@ namespace RssDataProvider
 
         public ConfigReader(ConfigReader other) { CF(other); }
 
+        private string[] pendingNames = new string[0];
+
+        /// <summary>The names the values that Cp gives go under, in order.</summary>
+        public void CK(string[] columnNames) => pendingNames = columnNames ?? new string[0];
+
+        public void Cp(string[] columnValues)
+        {
+            for (int i = 0; i < pendingNames.Length && i < columnValues.Length; i++) Push(pendingNames[i], columnValues[i]);
+        }
+
         /// <summary>The first value of a name, or null.</summary>
         public string Get(string name)
         {
@@ -145,6 +155,9 @@ namespace RssDataProvider
     {
         string Get(string name);
         void Add(string name, string value);
+        void CU(bool vector);
+        void CK(string[] names);
+        void Cp(string[] values);
     }
 
     /// <summary>

@@ -17,17 +17,33 @@ namespace RssDataProvider
     }
 
     /// <summary>Extra information of a column by name (a key and a value).</summary>
-    internal class ClaimCollection
+    internal class ClaimCollection : TypeMap<string, object>
     {
-        private readonly TypeMap<string, object> map = new TypeMap<string, object>(StringComparer.OrdinalIgnoreCase);
+        public ClaimCollection() : base(StringComparer.OrdinalIgnoreCase) { }
 
-        public void Put(string key, object value) => map.b(key, value);
+        /// <summary>A map sized for a number of keys (the size is only a hint).</summary>
+        public ClaimCollection(int capacity) : this() { }
 
-        public int GetCount() => map.Count;
+        public void Put(string key, object value) => b(key, value);
 
-        public IList<string> Keys => map.Keys;
+        public int GetCount() => Count;
 
-        public object Get(string key) => map.h(key);
+        public bool Contains(string key) => ContainsKey(key);
+
+        /// <summary>The keys, walked with Cd (next) and CR (the current key).</summary>
+        public ClaimEnumerator L() => new ClaimEnumerator(new List<string>(Keys));
+    }
+
+    internal sealed class ClaimEnumerator
+    {
+        private readonly List<string> keys;
+        private int index = -1;
+
+        public ClaimEnumerator(List<string> keys) { this.keys = keys; }
+
+        public bool Cd() => ++index < keys.Count;
+
+        public object CR() => keys[index];
     }
 
     /// <summary>A list of values of any kind (the values of one positional row).</summary>

@@ -145,6 +145,11 @@ namespace RssDataProvider
             }
             return text.ToString();
         }
+        /// <summary>Whether a value matches a pattern in which '%' stands for any run, case ignored.</summary>
+        public static bool wH(string pattern, string value) => value != null && Regex.IsMatch(value, "^" + Regex.Escape(pattern ?? "").Replace("%", ".*") + "$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        /// <summary>A namespace alias: its prefix and URI (prefix=uri).</summary>
+        public static string HL(string prefix, string uri) => prefix + "=" + uri;
+        public static string td(string s, string pattern, string replacement) => Regex.Replace(s, pattern, replacement);
         public static string[] HH(string s, char separator) => s.Split(separator);
         /// <summary>A URL-encoded value decoded ('+' a space).</summary>
         public static string Xn(string s) => Uri.UnescapeDataString(s.Replace('+', ' '));

@@ -18,6 +18,7 @@ namespace RssDataProvider
         /// <summary>Inserts text at a position.</summary>
         public TextBuilder Jd(int index, string s) { sb.Insert(index, s); return this; }
         public int s() => sb.Length;
+        public int f(string value) => sb.ToString().IndexOf(value, System.StringComparison.Ordinal);
         public int Length() => sb.Length;
         public int GetLength() => sb.Length;
         public void SetLength(int length) { sb.Length = length; }
