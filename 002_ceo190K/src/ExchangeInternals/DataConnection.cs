@@ -34,6 +34,11 @@ namespace ceo190K {
 			properties["framework"] = framework ?? "";
 		}
 
+		/// <summary>Whether queries go to the service as written (QueryPassthrough), with no filters added or splits made.</summary>
+		internal bool bQ() {
+			return eP("QueryPassthrough", false);
+		}
+
 		/// <summary>Whether the connection is open.</summary>
 		internal bool E() {
 			return open;

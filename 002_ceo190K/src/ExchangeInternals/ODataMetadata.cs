@@ -134,3 +134,110 @@ namespace ceo190K {
 		}
 	}
 }
+
+namespace ceo190K {
+	using System.IO;
+	using EvdeFen.Sql;
+
+	/// <summary>The columns of a statement that stand for a column (by name or alias).</summary>
+	internal static class StatementColumns {
+		public static SqlCollection<SqlColumn> GetColumns(this SqlStatement statement, string name, string alias) {
+			SqlCollection<SqlColumn> found = new SqlCollection<SqlColumn>();
+			if (statement.GetColumns() != null) {
+				foreach (SqlColumn column in statement.GetColumns()) {
+					if (ItW.I(column.GetColumnName(), name) || (!AL.fM(alias) && ItW.I(column.GetColumnName(), alias))) {
+						found.Add(column);
+					}
+				}
+			}
+			return found;
+		}
+	}
+
+	/// <summary>
+	/// The Graph settings of a connection: gIF.E gives the column of a table that refers to its
+	/// parent (References), gIF.I gives the input the access token (OAuthAccessToken, else one got
+	/// with the refresh token); gIK.r says whether the connection signs in as an application, with
+	/// no signed-in user (me).
+	/// </summary>
+	internal static class gIF {
+		public static ColumnInfo E(IDataConnection connection, string table) {
+			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
+				if (!AL.fM(column.GetExtraInfo("References"))) {
+					return column;
+				}
+			}
+			return null;
+		}
+
+		public static void I(IrX input) {
+			if (!AL.fM(input.nX("oauthaccesstoken"))) {
+				return;
+			}
+			if (!AL.fM(input.nX("OAuthRefreshToken")) && !AL.fM(input.nX("OAuthAccessTokenUrl"))) {
+				IrX grant = new IrX();
+				AL.OW(input, grant, true);
+				grant.yc("granttype", "REFRESH");
+				grant.yc("client_id", input.nX("OAuthClientId"));
+				grant.yc("client_secret", input.nX("OAuthClientSecret"));
+				IKd context = new IKd(grant);
+				new Vzb().R(context);
+				IrX[] token = context.Published();
+				if (token.Length > 0) {
+					input.yc("oauthaccesstoken", token[0].nX("OAuthAccessToken"));
+				}
+			}
+		}
+	}
+
+	internal static class gIK {
+		public static bool r(IDataConnection connection) {
+			return AL.tS(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.tS(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
+		}
+	}
+
+	/// <summary>A source of bytes to send (a file).</summary>
+	internal interface ILt {
+		Stream Open();
+	}
+
+	/// <summary>A file to send.</summary>
+	internal sealed class ItH : ILt {
+		private readonly string path;
+		public ItH(string path) { this.path = path; }
+		public Stream Open() { return File.OpenRead(path); }
+	}
+
+	internal static partial class AL {
+		/// <summary>A file an operation names, as a source of bytes.</summary>
+		public static ILt A(IKd context, string path) {
+			return new ItH(path);
+		}
+
+		/// <summary>All the bytes of a source.</summary>
+		public static byte[] T(ILt source) {
+			using (Stream stream = source.Open())
+			using (MemoryStream copy = new MemoryStream()) {
+				stream.CopyTo(copy);
+				return copy.ToArray();
+			}
+		}
+
+		/// <summary>Bytes as base64.</summary>
+		public static string fN(byte[] bytes) {
+			return System.Convert.ToBase64String(bytes);
+		}
+	}
+
+	internal static partial class ms {
+		/// <summary>The values an = or IN on the column gives in the criteria (at most max).</summary>
+		public static void H(SqlConditionNode criteria, INb<string> values, string column, int max) {
+			foreach (SqlExpression value in u(criteria, column)) {
+				if (max >= 0 && values.Count >= max) return;
+				if (value != null && value.IsEvaluatable()) {
+					values.Add(value.Evaluate().GetValueAsString(null));
+				}
+			}
+		}
+	}
+}

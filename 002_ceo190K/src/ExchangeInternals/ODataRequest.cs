@@ -25,6 +25,8 @@ namespace ceo190K {
 		protected internal bool ddj = false;
 		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
 		protected internal bool dcz = false;
+		/// <summary>The OData version an operation sets for itself (before the connection's).</summary>
+		protected internal string dde = "";
 		private string dateFormat = "yyyy-MM-dd";
 		private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
 		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
@@ -63,6 +65,7 @@ namespace ceo190K {
 
 		/// <summary>The OData version: the connection's ODataVersion (unless AUTO), else the one detected, else what the service's metadata said, else 3.0.</summary>
 		protected internal string GetODataVersion() {
+			if (!AL.fM(dde)) return dde;
 			string version = ddd.GetConnectionProperty("ODataVersion");
 			if (!AL.fM(version) && !version.ToUpper().Equals("AUTO")) return version;
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");

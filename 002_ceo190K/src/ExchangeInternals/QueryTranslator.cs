@@ -68,7 +68,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A cursor: MoveNext, then Current.</summary>
-	internal interface ItE<T> {
+	internal interface ItE<T> : IDisposable {
 		bool MoveNext();
 		T Current { get; }
 	}

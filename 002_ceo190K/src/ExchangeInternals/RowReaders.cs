@@ -300,5 +300,14 @@ namespace ceo190K {
 			G(subRepeats.Count > 0 ? subRepeats : repeatPaths);
 		}
 		public void A() { x(); }
+
+		/// <summary>Reads a whole JSON text and publishes the objects at one path as rows.</summary>
+		public void D(string text, string path) {
+			INb<string> paths = new INb<string>();
+			paths.Add(path);
+			G(paths);
+			N(text ?? "");
+			x();
+		}
 	}
 }

@@ -401,7 +401,7 @@ namespace ceo190K {
 
         using (ItE<gVP.eU> current = theTable.C()) {
           while (current.MoveNext()) {
-            if (IsFilteredFor(alias, current.get_Current().K)) {
+            if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
               break;
             }
@@ -721,7 +721,7 @@ namespace ceo190K {
             if (columnValues.f() > 0) {
               using (ItE<string> current = columnValues.C()) {
                 while (current.MoveNext()) {
-                  string theValue = current.get_Current();
+                  string theValue = current.Current;
 
                   try {
                     ggH n = new ggH(theCol, theValue, K);

@@ -1,0 +1,118 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>
+	/// Lists the entity sets and singletons of an OData service as tables (the service document read
+	/// by Vjt): each becomes a table with its real name, href, kind and content type; the service's
+	/// headers give the connection its CSRF token and OData version.
+	/// </summary>
+	internal class Vjb : VtN, IW, HV {
+		private string entityBaseUrl;
+		protected internal INb<string> seenNames = new INb<string>();
+		internal bool useSimpleNames = false;
+		internal bool allowResourceUrl = false;
+		internal string contentType = "";
+
+		public void R(IKd context) {
+			L(context);
+			K(context);
+		}
+
+		public void K(IKd context) {
+			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
+			w.yh("allowresourceurl", allowResourceUrl.ToString());
+			useSimpleNames = ddd.eP("UseSimpleNames", false);
+			entityBaseUrl = w.nX("url");
+			if (!AL.fM(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
+				entityBaseUrl += "/";
+			}
+			w.yh("addHeadersToOutput", "true");
+			if (ddl && AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"))) {
+				w.yq("header:name", "X-CSRF-Token");
+				w.yq("header:value", "Fetch");
+			}
+			context.ci(new Vjt(), w, this);
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Lists the entities in OData.'><input name='*' desc='There may be several inputs.' /><output name='TableName' desc='The name of the item.' /><output name='other:TableHref' desc='The URL to the item.' /><output name='other:TableKind' desc='The kind of item.' /></mirorel:info>";
+		}
+
+		public virtual void Ut(IrX row) {
+			string dataFormat = ddd.GetConnectionProperty("DataFormat");
+			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.tS(dataFormat, "AUTO"))) {
+				contentType = row.nX("contenttype");
+			}
+			string kind = row.nX("kind");
+			string name = row.nX("name");
+			string title = AL.tN(row.nX("title"), name);
+			if (!seenNames.Contains(title) && !AL.fM(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
+				dcy.Ul("TableName", bL(useSimpleNames ? AL.fi(title) : title));
+				dcy.Ul("other:TableRealName", name);
+				string href = row.nX("href");
+				if (AL.fM(href)) {
+					href = entityBaseUrl + AL.ff(name);
+				}
+				dcy.Ul("other:TableHref", href);
+				dcy.Ul("other:TableKind", kind);
+				dcy.Ul("other:ContentType", contentType);
+				if (allowResourceUrl && AL.tN(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+					dcy.Ul("other:IsResourceURL", "true");
+					dcy.Ul("Description", "The ResourceUrl table.");
+				} else {
+					dcy.Ul("other:IsResourceURL", "false");
+				}
+				seenNames.Add(name);
+				dcy.qP();
+			}
+			if (!AL.fM(row.nX("_odataserviceurl"))) {
+				ddd.SetConnectionProperty("_odataserviceurl", row.nX("_odataserviceurl"));
+			}
+			if (!AL.fM(row.nX("_odatatablefeeddata"))) {
+				ddd.SetConnectionProperty("_odatatablefeeddata", row.nX("_odatatablefeeddata"));
+			}
+			S(ddl, ddd, row);
+		}
+	}
+
+	/// <summary>Splits a query into one query per value of a column (the QuerySlicer of a schema).</summary>
+	internal interface Ls {
+		SQLQuery[] cd(Nb connection, SQLQuery query);
+	}
+
+	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>
+	internal class gIP : gVY {
+		public override void gk() {
+			m.tk("folders", new string[] { "ParentFolderId" });
+		}
+	}
+
+	/// <summary>
+	/// The options of each schema (ProviderOptionsExtensionClass): Initialize registers a builder per
+	/// schema name (j), yq names the connection's schema, Options gives the options of that schema.
+	/// </summary>
+	internal class rt {
+		private readonly INq<string, DbOptionBuilder> schemas = new INq<string, DbOptionBuilder>();
+		private IDataConnection connection;
+
+		public virtual void Initialize() { }
+
+		protected internal virtual string yq() { return ""; }
+
+		protected internal void j(string schema, DbOptionBuilder options) {
+			schemas.tk(schema.ToLower(), options);
+		}
+
+		public IDataConnection GetConnection() { return connection; }
+
+		/// <summary>The options of the connection's schema, or null when the schema has none of its own.</summary>
+		internal DbOption Options(IDataConnection target) {
+			connection = target;
+			schemas.Clear();
+			Initialize();
+			DbOptionBuilder options = schemas.E(AL.tN(yq(), "").ToLower());
+			return options == null ? null : options.Build();
+		}
+	}
+}
