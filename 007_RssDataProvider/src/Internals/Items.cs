@@ -87,3 +87,41 @@ namespace RssDataProvider
     {
     }
 }
+
+namespace RssDataProvider
+{
+    /// <summary>The parameters a query's conditions are set up with.</summary>
+    internal interface IQueryParameters
+    {
+    }
+
+    /// <summary>The state of a query context (its parameters).</summary>
+    internal interface IQueryOptions : IQueryParameters
+    {
+    }
+
+    /// <summary>A group of columns of a query context.</summary>
+    internal interface IColumnGroup
+    {
+    }
+
+    /// <summary>The rows of a column group.</summary>
+    internal interface IRowSet
+    {
+    }
+
+    /// <summary>A saved state of a query context.</summary>
+    internal interface ISnapshot
+    {
+    }
+
+    /// <summary>A value of a query context option.</summary>
+    internal interface IOptionValue
+    {
+    }
+
+    /// <summary>A map a query context hands out (cursors, options).</summary>
+    internal interface IKeyValueMap<TKey, TValue>
+    {
+    }
+}
