@@ -2,7 +2,7 @@ using System;
 
 namespace GoogleSheets{
 internal class AddRow: GoogleSheetsBase, IApiMethod{
-public void Run(IRequestContext context){
+public void Execute(IRequestContext context){
 	
 if(ErrorContext.s()) ErrorContext.OU( context, null);
 	

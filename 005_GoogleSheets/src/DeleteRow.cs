@@ -2,7 +2,7 @@ using System;
 
 namespace GoogleSheets {
 internal class DeleteRow : GoogleSheetsBase, IApiMethod{
-public void Run(IRequestContext context) {
+public void Execute(IRequestContext context) {
 		if(ErrorContext.s()) ErrorContext.OU(context, null);
 		Config = context;
 String authToken = base.GetAuthToken(context, ServiceName);

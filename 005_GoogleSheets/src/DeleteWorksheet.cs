@@ -23,7 +23,7 @@ string manifest = builder.ToString();
 return  manifest;
 }
 
-public void Run(IRequestContext context){
+public void Execute(IRequestContext context){
 
 if(ErrorContext.s()) ErrorContext.OU( context , null);
 

@@ -93,6 +93,13 @@ namespace GoogleSheets {
 		public void O(int index, object value) { this[index] = value; }
 		/// <summary>The value at a place.</summary>
 		public object s(int index) { return this[index]; }
+		/// <summary>The readable and other names the feed operations and archive code use: the value at a place, the count, adding a collection.</summary>
+		public object I(int index) { return this[index]; }
+		public object Get(int index) { return this[index]; }
+		public object GetItem(int index) { return this[index]; }
+		public int Size() { return Count; }
+		public int GetCount() { return Count; }
+		public void AddAll(ICollection values) { AddRange(values); }
 	}
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>
@@ -102,6 +109,9 @@ namespace GoogleSheets {
 		public void p(object key, object value) { this[key] = value; }
 		public void Put(object key, object value) { this[key] = value; }
 		public object O(object key) { return this[key]; }
+		public object Get(object key) { return this[key]; }
+		public int GetCount() { return Count; }
+		public JsonEnumerator GetKeys() { return new JsonEnumerator(Keys); }
 		public int A() { return Count; }
 
 		/// <summary>The keys, one at a time.</summary>
@@ -120,6 +130,8 @@ namespace GoogleSheets {
 
 		public bool HS() { return index < keys.Length; }
 		public object HQ() { return keys[index++]; }
+		public bool HasMoreElements() { return HS(); }
+		public object NextElement() { return HQ(); }
 	}
 }
 

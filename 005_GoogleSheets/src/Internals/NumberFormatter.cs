@@ -20,6 +20,8 @@ namespace GoogleSheets {
 		public static NumberFormatter R() { return new NumberFormatter(DateTime.Now); }
 		/// <summary>Reads a date in any form (m, as local time); it throws when the text does not read.</summary>
 		public static NumberFormatter d(string text) { return m(text, true, false); }
+		public static NumberFormatter ParseDate(string text) { return d(text); }
+		public string Format(string format) { return Mv(format); }
 		/// <summary>Reads a date in the format, or in any form when no format is given.</summary>
 		public static NumberFormatter K(string text, string format) {
 			return string.IsNullOrEmpty(format) ? d(text) : new NumberFormatter().q(text, format, true, true, true, CultureInfo.InvariantCulture, true);

@@ -16,6 +16,7 @@ namespace GoogleSheets {
 		public DescriptionBuilder bH(object value) { text.Append(value); return this; }
 		public DescriptionBuilder bH(char value) { text.Append(value); return this; }
 		public DescriptionBuilder bH(string value) { text.Append(value); return this; }
+		public DescriptionBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
 		public int K() { return text.Length; }
 		public char m(int index) { return text[index]; }
 		public void t(int length) { text.Length = length; }

@@ -35,6 +35,7 @@ namespace GoogleSheets {
 			return value != null && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result) ? result : defaultValue;
 		}
 		public static int ToInt(string value, int defaultValue) { return YD(value, defaultValue); }
+		public static int ToInt(string value) { return YD(value, 0); }
 		public static int PM(string value) { return int.Parse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture); }
 
 		public static double YU(string value, double defaultValue) {
@@ -293,6 +294,9 @@ namespace GoogleSheets {
 	/// <summary>Makes the provider's error for a source and a message.</summary>
 	internal static class ErrorFactory2 {
 		public static ApiException j(string source, string message) { return new ApiException(source, message); }
+		/// <summary>An error whose message is a format with its arguments.</summary>
+		public static ApiException j(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
+		public static ApiException Create(string source, string format, object[] args) { return j(source, format, args); }
 	}
 
 	/// <summary>Takes the values of a delimited text, one row at a time (CsvParser, FixedWidthParser).</summary>
