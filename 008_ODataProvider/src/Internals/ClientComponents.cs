@@ -177,10 +177,32 @@ namespace ODataProvider
 	}
 
 	/// <summary>The document component (check-in, check-out, copy, upload), configured as its callers name it.</summary>
-	internal sealed class DocumentBatch : ClientComponent<SharePointSoapClient>
+	internal sealed class DocumentBatch : ClientComponent<SharePointClient>
 	{
 		public DocumentBatch() : this(null) { }
-		public DocumentBatch(object owner) : base(new SharePointSoapClient(owner, owner)) { }
+		public DocumentBatch(object owner) : base(new SharePointClient(owner, owner)) { }
+
+		/// <summary>The document library.</summary>
+		public void s(string library) { this.client.SetLibraryName(library ?? ""); }
+		/// <summary>The local file a download writes or an upload reads.</summary>
+		public void N(string localFile) { this.client.HasNode(localFile ?? ""); }
+		/// <summary>Checks the document in with the comment.</summary>
+		public void P(string remoteName, string comment) { Run(() => this.client.CheckInDocument(remoteName, comment ?? "")); }
+		/// <summary>Discards the check-out of the document.</summary>
+		public void Ja(string remoteName) { Run(() => this.client.UndoCheckOut(remoteName)); }
+		/// <summary>Downloads the document.</summary>
+		public void JZ(string remoteName) { Run(() => this.client.DownloadFile(remoteName)); }
+		/// <summary>Lists the versions of the file; each is read back by index.</summary>
+		public void ss(string fileName) { Run(() => this.client.SetMethodNamespace(fileName)); }
+		public int b() { return this.client.GetResponseText().a(); }
+		private ListMetadata Version(int index) { return (ListMetadata)this.client.GetResponseText()[index]; }
+		/// <summary>The comments, author, date, size, URL and label of the version at the index.</summary>
+		public string Jb(int index) { return Version(index).GetName(); }
+		public string Ji(int index) { return Version(index).GetPath(); }
+		public string JY(int index) { return Version(index).GetLabel(); }
+		public long Jc(int index) { return Version(index).GetCount(); }
+		public string JN(int index) { return Version(index).GetCategory(); }
+		public string JW(int index) { return Version(index).GetNotes(); }
 
 		public void Js(string url) { SetUrl(url); }
 		public void Jr(int seconds) { SetTimeout(seconds); }

@@ -317,6 +317,15 @@ namespace ODataProvider
 		}
 	}
 
+	/// <summary>
+	/// The owner an operation hands its result items to, through the runtime that runs it (each
+	/// owner names its receiving method itself: AddItem, CollectResult, Finish ...; no caller calls
+	/// one through this interface).
+	/// </summary>
+	internal interface ScriptSource
+	{
+	}
+
 	/// <summary>The base of an operation a connection runs (its input is a CommandArguments).</summary>
 	internal abstract class ConnectionCommandBase
 	{
