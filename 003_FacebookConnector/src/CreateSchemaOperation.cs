@@ -47,7 +47,7 @@ info     += "\r\n</mirorel:info>";
                 connection.SetConnectionProperty("_ignore_generateschemafiles", "true");
             } catch (Exception) {}
             TableInfo table = DataTypeConverter.F(context, tableName, true);
-            ColumnInfo[] columns = DataTypeConverter.T(connection, tableName);
+            EvdeFen.Sql.ColumnInfo[] columns = DataTypeConverter.T(connection, tableName);
             try {
                 // Schema-file generation is switched back on after the metadata has been read. Any
                 // exception thrown by the two metadata calls above skips this step.

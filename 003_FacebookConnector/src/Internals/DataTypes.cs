@@ -7,7 +7,7 @@ using EngineColumn = EvdeFen.Sql.ColumnInfo;
 namespace FacebookConnector
 {
 	/// <summary>Maps between ADO.NET types and the engine's type codes and command behaviors.</summary>
-	internal static class DataTypeConverter
+	internal static partial class DataTypeConverter
 	{
 		/// <summary>Copies the connection's HTTP settings (proxy, timeout, server certificate) into a request's inputs.</summary>
 		public static void CopyConnectionProperties(IParameterBag parameters, IDataConnection connection)
