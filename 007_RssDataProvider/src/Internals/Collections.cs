@@ -81,6 +81,9 @@ internal class TypeMap<TKey, TValue> : IEnumerable<KeyValuePair<TKey, TValue>>
         map[key] = value;
     }
     public void Q(TKey key, TValue value) { b(key, value); }
+    public void Put(TKey key, TValue value) { b(key, value); }
+    /// <summary>A walker over a copy of the keys (the map may change meanwhile).</summary>
+    public DictionaryCursor GetKeyCursor() => new DictionaryCursor(order);
     public bool ContainsKey(TKey key) => key != null && map.ContainsKey(key);
     /// <summary>The value under the key, or the default when there is none.</summary>
     public TValue h(TKey key) { TValue v; return key != null && map.TryGetValue(key, out v) ? v : default(TValue); }
@@ -108,6 +111,7 @@ internal class ColumnMap : TypeMap<object, object>
     public DictionaryCursor GetCursor() => new DictionaryCursor(this);
     public DictionaryCursor L() => GetCursor();
     public object GetValue(object key) => h(key);
+    public void add(object key, object value) => b(key, value);
 }
 
 /// <summary>Walks the keys of a map: Cd()/CanRead() move on, CR()/GetCurrent() give the key.</summary>
@@ -116,7 +120,9 @@ internal class DictionaryCursor
     private readonly object[] keys;
     private int index = -1;
     public DictionaryCursor(ColumnMap map) { keys = new List<object>(map.Keys).ToArray(); }
+    public DictionaryCursor(IEnumerable keys) { List<object> copy = new List<object>(); foreach (object k in keys) copy.Add(k); this.keys = copy.ToArray(); }
     public bool Cd() => ++index < keys.Length;
+    public bool MoveNext() => Cd();
     public bool CanRead() => Cd();
     public object CR() => keys[index];
     public object GetCurrent() => keys[index];

@@ -494,7 +494,7 @@ namespace RssDataProvider
     }
 
     /// <summary>What the provider says of itself: its documented properties, product values, operations and operators.</summary>
-    internal static class ProviderInfo
+    internal sealed partial class ProviderInfo
     {
         /// <summary>The properties of the ADO.NET edition that are documented, from the property catalog.</summary>
         public static PropertyMetadata GetPropertyMetadata()

@@ -159,6 +159,14 @@ namespace RssDataProvider
         public static byte[] AF(string base64) => Convert.FromBase64String(base64);
         /// <summary>The key of hidden data is built from bytes by a helper this build does not hold: none.</summary>
         public static string Ap(byte[] keyBytes) => null;
+        /// <summary>A number, or the default when none is given; a text that is no number is an error.</summary>
+        public static int ParseInt(string s, int defaultValue)
+        {
+            int value;
+            if (IsNullOrEmpty(s)) return defaultValue;
+            if (!int.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out value)) throw new CacheException("ParseInt", "Not a number: " + s);
+            return value;
+        }
         public static bool IsNullOrWhitespace(string s) => string.IsNullOrWhiteSpace(s);
         /// <summary>The index of a name in the names, case ignored, or -1.</summary>
         public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
