@@ -88,11 +88,11 @@ namespace SshTransport
 	/// <summary>
 	/// Case-insensitive set of names handed out while building column metadata.
 	/// </summary>
-	internal class NameMap : Dictionary<string, string>
+	internal class NameMap : System.Collections.Hashtable
 	{
 		public NameMap() : base(StringComparer.OrdinalIgnoreCase) { }
 
-		public void w(string name, object value) { this[name] = Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+		public void w(object name, object value) { this[name] = value; }
 		public int i() { return Count; }
 	}
 }

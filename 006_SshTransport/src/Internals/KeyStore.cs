@@ -33,6 +33,7 @@ namespace SshTransport
 	internal class CryptoConstants
 	{
 		public static readonly byte[] EmptyBytes = new byte[0];
+		public static readonly byte[] byt = EmptyBytes;
 
 		protected internal CryptoConstants(object owner) { }
 	}
@@ -79,6 +80,19 @@ namespace SshTransport
 		public readonly byte[] Data;
 
 		public IConnectionState(byte[] pem) { Data = pem; }
+
+		/// <summary>The type of the certificate's key: 1 RSA, 2 DSA, 3 EC (0 another).</summary>
+		public int CO()
+		{
+			var info = BcCertificate.GetInstance(CryptoHelper.DecodePem(Data)).SubjectPublicKeyInfo;
+			switch (CryptoHelper.GetKeyAlgorithmName(info))
+			{
+				case "RSA_RSA": return 1;
+				case "X957_DSA": return 2;
+				case "IdEcPublicKey": return 3;
+			}
+			return 0;
+		}
 	}
 
 	/// <summary>The store's list (an ArrayList with Size and GetAt).</summary>
@@ -89,6 +103,9 @@ namespace SshTransport
 
 		public int Size() { return Count; }
 		public object GetAt(int index) { return this[index]; }
+		public int K() { return Count; }
+		public object S(int index) { return this[index]; }
+		public void c(int index) { RemoveAt(index); }
 	}
 
 	/// <summary>A certificate of a store, under its alias.</summary>
@@ -559,7 +576,14 @@ namespace SshTransport
 		private MemoryStream buffer = new MemoryStream();
 		private int position;
 
+		public ByteWriter() { }
 		public ByteWriter(byte[] data) { Write(data, 0, data.Length); }
+
+		/// <summary>Writes a 16-bit big-endian number (z), a byte (q), bytes as they are (b); U gives what was written.</summary>
+		public void z(int value) { buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
+		public void q(int value) { buffer.WriteByte((byte)value); }
+		public void b(byte[] data) { Write(data, 0, data.Length); }
+		public byte[] U() { return buffer.ToArray(); }
 
 		public void Reset() { buffer = new MemoryStream(); position = 0; }
 
@@ -769,6 +793,28 @@ namespace SshTransport
 		public static void SetMode(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
 
 		public static void SetPadding(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
+
+		/// <summary>The cipher of a TLS suite by name: AES, 3DES, DES, RC4, AES-GCM.</summary>
+		public static SymmetricAlgorithm LJ(string name)
+		{
+			switch (name)
+			{
+				case "AES": return Aes.Create();
+				case "3DES": return TripleDES.Create();
+				case "DES": return DES.Create();
+				case "RC4": return new StreamCipher();
+				case "AES-GCM": return new AeadCipher();
+			}
+			return null;
+		}
+
+		public static void P(SymmetricAlgorithm algorithm, CipherMode mode) { SetMode(algorithm, mode); }
+		public static void V(SymmetricAlgorithm algorithm, PaddingMode padding) { SetPadding(algorithm, padding); }
+		public static void j(SymmetricAlgorithm algorithm, byte[] iv) { algorithm.IV = iv; }
+		public static void q(SymmetricAlgorithm algorithm, byte[] key) { algorithm.Key = key; }
+		public static byte[] Ls(SymmetricAlgorithm algorithm) { return algorithm.IV; }
+		public static int LF(HashEngine hash) { return hash.HashSize; }
+		public static void U(HashEngine hash, byte[] key) { hash.D(key); }
 	}
 
 	/// <summary>bcrypt_hash of OpenSSH's bcrypt KDF (passphrase-protected openssh-key-v1 keys): no package here serves it, so such keys are refused.</summary>
@@ -784,6 +830,8 @@ namespace SshTransport
 	internal static class CollectionHelper
 	{
 		public static void Copy(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static void w(NameMap map, object key, object value) { map[key] = value; }
+		public static object A(NameMap map, object key) { return key == null ? null : map[key]; }
 	}
 
 	/// <summary>Dates as the store writes them.</summary>
@@ -800,6 +848,11 @@ namespace SshTransport
 		public static string ToAsciiString(byte[] data) { return data == null ? "" : Encoding.ASCII.GetString(data); }
 		public static byte[] ToBytes(string text) { return text == null ? CryptoConstants.EmptyBytes : Encoding.UTF8.GetBytes(text); }
 		public static bool IsEmpty(string text) { return text == null || text.Trim().Length == 0; }
+		public static bool KP(string text) { return string.IsNullOrEmpty(text); }
+		public static string[] r(string value, string separator, bool trim) { return Split(value, separator, trim); }
+
+		/// <summary>A number in hex, at least bytes*2 digits, upper or lower case.</summary>
+		public static string c(long value, int bytes, bool upper) { return value.ToString((upper ? "X" : "x") + (bytes * 2), CultureInfo.InvariantCulture); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static byte[] FromBase64(string text) { return Convert.FromBase64String(text.Trim()); }
 		public static byte[] FromBase64Text(string text) { return FromBase64(text); }

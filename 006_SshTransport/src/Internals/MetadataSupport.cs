@@ -289,9 +289,9 @@ namespace SshTransport
 	{
 		public RowProxy(MetadataRowSource source, bool readOnly)
 		{
-			foreach (KeyValuePair<string, string> entry in source.Values.Map)
+			foreach (System.Collections.DictionaryEntry entry in source.Values.Map)
 			{
-				int place = int.Parse(entry.Value, CultureInfo.InvariantCulture);
+				int place = Convert.ToInt32(entry.Value, CultureInfo.InvariantCulture);
 				if (place < source.Values.Values.Count) oo(source.Prefix + entry.Key, source.Values.Values[place]);
 			}
 		}
@@ -366,7 +366,7 @@ namespace SshTransport
 			bool isDbGenerated, object source, NameMap extraInfo)
 		{
 			global::SharePointProvider.RequestParameters values = new global::SharePointProvider.RequestParameters();
-			if (extraInfo != null) foreach (KeyValuePair<string, string> entry in extraInfo) values.Add(entry.Key, entry.Value);
+			if (extraInfo != null) foreach (System.Collections.DictionaryEntry entry in extraInfo) values.Add((string)entry.Key, entry.Value);
 			return d(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
 		}
 
