@@ -11,7 +11,7 @@ namespace GoogleSheets {
                 // The date is normalised to yyyy-MM-dd, for example "3/7/2020" might become
                 // "2020-03-07". Any exception leaves the raw input in place, so an unparseable
                 // date is still sent as given.
-                startTime = DateFormatter.d(when).Mv("yyyy-MM-dd");
+                startTime = NumberFormatter.d(when).Mv("yyyy-MM-dd");
             } catch (Exception) { startTime = when; }
             eventType = type;
         }
@@ -423,7 +423,7 @@ namespace GoogleSheets {
                 // case-insensitively) makes Parse throw. In that case the whole create fails
                 // before any request is sent.
                 ExtendedPropertyType propertyType = (i < propertyTypeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype", i)) : ExtendedPropertyType.KeyValuePair;
-                entry.AddCustomItem(name, value, propertyType);
+                entry.AddItem(name, value, propertyType);
             }
             agt = context;
             // The token is requested only after the whole entry has been built. As a result, an

@@ -622,7 +622,7 @@ namespace GoogleSheets
 			this.userDefinedFields.Clear();
 			this.userDefinedFields.AddAll(kept);
 		}
-		public void AddCustomItem(System.String name, System.String value, ExtendedPropertyType type)
+		public override void AddItem(System.String name, System.String value, ExtendedPropertyType type)
 		{
 			this.extendedProperties.Add(new ExtendedProperty(name, value, type));
 		}

@@ -30,7 +30,7 @@ namespace GoogleSheets
 		{
 			this.systemGroup = value;
 		}
-		public void AddItem(string name, string value, ExtendedPropertyType type)
+		public override void AddItem(string name, string value, ExtendedPropertyType type)
 		{
 			this.items.Add(new ExtendedProperty(name, value, type));
 		}

@@ -419,7 +419,7 @@ namespace GoogleSheets
 					contact.RemoveCustomItem(propertyName);
 					seenKeys.Add(propertyName.ToLower());
 				}
-				contact.AddCustomItem(propertyName, propertyValue, type);
+				contact.AddItem(propertyName, propertyValue, type);
 			}
 
 			// The edit link is taken from the fetched entry rather than from the input. The update

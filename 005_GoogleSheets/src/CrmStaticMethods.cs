@@ -14,7 +14,7 @@ namespace GoogleSheets
       /// <summary>
       /// Init is called when a command is initialized.
       /// </summary>
-      public void PopulateSearchResults(IRequestContext p)
+      public void Execute(IRequestContext p)
       {
         // This check runs before any input is read, so it also covers commands that fail on a
         // missing input.
@@ -318,7 +318,7 @@ namespace GoogleSheets
       /// <summary>
       /// Init is called when a command is initialized.
       /// </summary>
-      public void PopulateComments(IRequestContext p)
+      public void Execute(IRequestContext p)
       {
         if (!ErrorContext.s())
            ErrorContext.OU(p, null);
@@ -509,7 +509,7 @@ namespace GoogleSheets
       /// <summary>
       /// Init is called when a command is initialized.
       /// </summary>
-      public void PopulatePerson(IRequestContext p)
+      public void Execute(IRequestContext p)
       {
         if (!ErrorContext.s())
            ErrorContext.OU(p, null);

@@ -88,7 +88,7 @@ namespace GoogleSheets
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
             string oldName = context.HY("oldName");
-            foreach (JsonWriter sheet in ((OperationRunner)context).ao(new ListWorksheetsOperation(), parameters))
+            foreach (JsonWriter sheet in context.ao(new ListWorksheetsOperation(), parameters))
             {
                 if (sheet.Hr("ggl:sheetname").Equals(oldName))
                 {

@@ -31,6 +31,7 @@ namespace GoogleSheets {
 		/// <summary>The context of the running operation (agt; Config is the other name the operations set it by).</summary>
 		protected internal IRequestContext agt;
 		protected internal IRequestContext Config { get { return agt; } set { agt = value; } }
+		protected internal IRequestContext Context { get { return agt; } set { agt = value; } }
 
 		/// <summary>Pushes the output values as a row (FinishRow; j in the group operations).</summary>
 		protected internal void FinishRow() { agt.le(); }
@@ -134,6 +135,13 @@ namespace GoogleSheets {
 		public static void Push(this IRequestContext context, string title, object details) { context.aG(title, details); }
 		public static void PushResult(this IRequestContext context, string title, object details) { context.aG(title, details); }
 		public static void Flush(this IRequestContext context) { context.le(); }
+		/// <summary>An object the context holds under a name (a service such as file.service).</summary>
+		public static object GetService(this IRequestContext context, string name) { return context.Hb(name); }
+	}
+
+	/// <summary>The file service an upload reads a local file's name through.</summary>
+	internal interface IFileService {
+		string GetFileName(string path);
 	}
 
 	internal static partial class ErrorContext {
@@ -168,5 +176,12 @@ namespace GoogleSheets {
 		public static byte[] ak(string text) { return Encoding.GetEncoding("ISO-8859-1").GetBytes(text ?? ""); }
 		/// <summary>Writes data to a local file.</summary>
 		public static void E(IRequestContext context, byte[] data, string file) { File.WriteAllBytes(file, data); }
+	}
+}
+
+namespace GoogleSheets {
+	/// <summary>An entry of the contact feeds that holds extended properties (a contact, a group): the feed reader adds each one read.</summary>
+	internal abstract class ExtendedPropertyHolder {
+		public abstract void AddItem(string name, string value, ExtendedPropertyType type);
 	}
 }

@@ -10,7 +10,7 @@ namespace GoogleSheets {
 	/// The settings of one HTTP request of an operation: its URL (age, set with bJ). RequestSettings
 	/// adds the method, the body and the paths the response is read at.
 	/// </summary>
-	internal class HttpClientSettings {
+	internal partial class HttpClientSettings {
 		protected internal string age = "";
 
 		public HttpClientSettings() { }
@@ -22,5 +22,45 @@ namespace GoogleSheets {
 
 		public void bJ(string url) { age = url ?? ""; }
 		public string GetUrl() { return age; }
+	}
+}
+
+namespace GoogleSheets {
+	internal partial class HttpClientSettings {
+		/// <summary>The Referer header and the content type a request of these settings is sent with.</summary>
+		protected internal string referer;
+		protected internal string contentType;
+		public void Fn(string value) { referer = value; }
+		public void p(string value) { contentType = value; }
+	}
+
+	/// <summary>One HTTP request on its settings (the search and maps operations); t releases it.</summary>
+	internal sealed class HttpRequest {
+		internal readonly HttpClientSettings settings;
+		public HttpRequest(HttpClientSettings settings) { this.settings = settings; }
+		public void t() { }
+	}
+
+	/// <summary>Sends a request and gives the response text; a status of 400 or more throws with it.</summary>
+	internal sealed class HttpExecutor {
+		public string R(HttpRequest request, string method) {
+			System.Net.HttpWebRequest web = (System.Net.HttpWebRequest)System.Net.WebRequest.Create(request.settings.GetUrl());
+			web.Method = method;
+			if (!ErrorContext.fY(request.settings.referer)) web.Referer = request.settings.referer;
+			if (!ErrorContext.fY(request.settings.contentType)) web.Accept = request.settings.contentType;
+			System.Net.HttpWebResponse response;
+			try {
+				response = (System.Net.HttpWebResponse)web.GetResponse();
+			} catch (System.Net.WebException e) {
+				response = e.Response as System.Net.HttpWebResponse;
+				if (response == null) throw new ApiException("500", e.Message);
+			}
+			using (response)
+			using (System.IO.StreamReader reader = new System.IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)) {
+				string text = reader.ReadToEnd();
+				if ((int)response.StatusCode >= 400) throw new ApiException(ErrorContext.fP((int)response.StatusCode), text);
+				return text;
+			}
+		}
 	}
 }
