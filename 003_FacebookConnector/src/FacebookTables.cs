@@ -4,7 +4,6 @@ using System.Drawing.Design;
 using System.Runtime.CompilerServices;
 using System.Xml.Schema;
 using System.Xml.Serialization;
-using EvdeFen.Facebook;
 namespace FacebookConnector
 {
 	// Token: 0x0200003F RID: 63

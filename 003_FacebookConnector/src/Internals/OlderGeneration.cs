@@ -57,6 +57,22 @@ namespace FacebookConnector
 			TValue value;
 			return key != null && TryGetValue(key, out value) ? value : default(TValue);
 		}
+
+		/// <summary>The number of entries (y) and a walk over the keys (i).</summary>
+		public int y()
+		{
+			return Count;
+		}
+
+		public KeyEnumerator i()
+		{
+			List<string> keys = new List<string>();
+			foreach (TKey key in Keys)
+			{
+				keys.Add(Convert.ToString(key));
+			}
+			return new KeyEnumerator(keys);
+		}
 	}
 
 	/// <summary>The base of the older classes' message tables (BaseMessages under their name).</summary>
