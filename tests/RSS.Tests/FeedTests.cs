@@ -86,6 +86,7 @@ namespace RSS.Tests
                     Exception error = Assert.ThrowsAny<Exception>(() => connection.GetSchema("TABLES", null));
                     Assert.Contains("530", error.Message);
                 }
+                Assert.Contains("PASS wrong", server.Commands);
             }
         }
 
