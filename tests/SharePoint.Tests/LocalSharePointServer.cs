@@ -43,6 +43,9 @@ namespace SharePoint.Tests
         /// <summary>The subsites: their titles and URLs.</summary>
         public readonly List<KeyValuePair<string, string>> Webs = new List<KeyValuePair<string, string>>();
 
+        /// <summary>The versions of a document, under its path ("Library/file"), each as the attributes of a result (version, url, created, createdBy, size, comments).</summary>
+        public readonly Dictionary<string, List<Dictionary<string, string>>> Versions = new Dictionary<string, List<Dictionary<string, string>>>();
+
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
 
@@ -100,6 +103,7 @@ namespace SharePoint.Tests
             else if (request.Path.EndsWith("/_vti_bin/permissions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetPermissionCollection") result = PermissionCollection(Between(body, "<objectName>", "</objectName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
             else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/versions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetVersions") result = VersionResults(Between(body, "<fileName>", "</fileName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
@@ -113,6 +117,16 @@ namespace SharePoint.Tests
             context.Response.ContentLength64 = data.Length;
             context.Response.OutputStream.Write(data, 0, data.Length);
             context.Response.Close();
+        }
+
+        /// <summary>The versions of the document (GetVersions): the list, versioning and settings entries, then a result a version.</summary>
+        private string VersionResults(string fileName, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> versions;
+            if (!Versions.TryGetValue(fileName, out versions)) { status = 500; return Fault("The file " + fileName + " does not exist."); }
+            return "<results xmlns=\"http://schemas.microsoft.com/sharepoint/soap/\"><list id=\"{00000001-0000-0000-0000-000000000000}\" /><versioning enabled=\"1\" /><settings url=\"" + Url + "\" />"
+                + string.Concat(versions.Select(v => "<result " + string.Concat(v.Select(a => a.Key + "=\"" + Esc(a.Value) + "\" ")) + "/>")) + "</results>";
         }
 
         private string ListCollection()

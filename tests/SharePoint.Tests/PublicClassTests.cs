@@ -394,5 +394,33 @@ namespace SharePoint.Tests
                 Assert.Equal("/sites/test/_vti_bin/Webs.asmx", server.Requests.Last().Path);
             }
         }
-    }
+    
+        [Fact]
+        public void TheFileVersionsViewListsTheVersionsOfADocument()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Versions["Shared Documents/plan.docx"] = new List<Dictionary<string, string>>
+                {
+                    new Dictionary<string, string> { { "version", "@2.0" }, { "url", server.Url + "Shared Documents/plan.docx" }, { "created", "2024-02-01T10:00:00Z" }, { "createdBy", "alice" }, { "size", "2048" }, { "comments", "second" } },
+                    new Dictionary<string, string> { { "version", "1.0" }, { "url", server.Url + "_vti_history/512/Shared Documents/plan.docx" }, { "created", "2024-01-01T10:00:00Z" }, { "createdBy", "bob" }, { "size", "1024" }, { "comments", "first" } },
+                };
+                using (SharePointDataReader reader = Run(connection, "SELECT ID, CreateBy, Size, Comments FROM FileVersions WHERE Library = 'Shared Documents' AND File = 'plan.docx' ORDER BY ID"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("1.0", reader["ID"]);
+                    Assert.Equal("bob", reader["CreateBy"]);
+                    Assert.Equal("first", reader["Comments"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("@2.0", reader["ID"]);
+                    Assert.Equal("2048", Convert.ToString(reader["Size"]));
+                    Assert.False(reader.Read());
+                }
+                Assert.Equal("/sites/test/_vti_bin/versions.asmx", server.Requests.Last().Path);
+                Assert.Contains("<fileName>Shared Documents/plan.docx</fileName>", server.Requests.Last().Body);
+                Assert.Contains("A File must be specified", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM FileVersions WHERE Library = 'Shared Documents'")).Message);
+            }
+        }
+}
 }

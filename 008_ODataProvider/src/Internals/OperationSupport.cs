@@ -30,8 +30,11 @@ namespace ODataProvider
 		/// <summary>The text as an integer, 0 when it is not one.</summary>
 		public static int GR(string text) { return (int)BooleanParser.m(text); }
 
-		/// <summary>Whether the operations send through the framework's own HTTP client (they do: the clients' transfer is HttpWebRequest).</summary>
-		public static bool b() { return true; }
+		/// <summary>
+		/// Whether the provider runs on Google App Engine, where the operations must send through the
+		/// platform's HTTP client and the file operations are refused (as their messages say). It doesn't.
+		/// </summary>
+		public static bool b() { return false; }
 
 		/// <summary>
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked

@@ -402,11 +402,12 @@ namespace ODataProvider
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
 			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
 			new string[] { "Subsites", "SUBSITES.RSD" },
+			new string[] { "FileVersions", "FILEVERSIONS.RSD", "Library", "File" },
 		};
 
 		/// <summary>
 		/// The rows of a view its operation gives (ListUsers, ListRoles, ListGroupsActivity, ObjectPermissionsActivity, ListAttachmentsActivity,
-		/// ListViews, GetSubsite), run with the connection's settings and the inputs the WHERE gives; each row
+		/// ListViews, GetSubsite, ListFileVersions), run with the connection's settings and the inputs the WHERE gives; each row
 		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
 		/// a view's ID is its view id.
 		/// </summary>
@@ -429,6 +430,12 @@ namespace ODataProvider
 				new ObjectPermissionsActivity().Execute(args);
 			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
+			else if (view[0] == "FileVersions")
+			{
+				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.e("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
+				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.e("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
+				new ListFileVersions().Execute(args);
+			}
 			else if (view[0] == "Attachments")
 			{
 				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
@@ -446,6 +453,7 @@ namespace ODataProvider
 				string url = row.Dk("Url");
 				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
 				if (view[0] == "Views") row.AI("ID", row.Dk("ViewID"));
+				if (view[0] == "FileVersions") row.AI("ID", row.Dk("version"));
 				rows.Add(row);
 			}
 			return rows;

@@ -291,8 +291,12 @@ namespace ODataProvider
 		/// <summary>Sets an output value of the item the operation fills.</summary>
 		public void LD(string name, string value) { this.output.AI(name, value); }
 
-		/// <summary>The message an operation reports when it is done.</summary>
-		public void Lv(string text, object details) { this.message = text; }
+		/// <summary>Pushes the output item as a row of the result with its message (the operations set its values first).</summary>
+		public void Lv(string text, object details)
+		{
+			this.message = text;
+			this.Qy();
+		}
 
 		/// <summary>The message the operation reported last.</summary>
 		public string GetMessage() { return this.message; }
