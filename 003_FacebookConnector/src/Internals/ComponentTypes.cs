@@ -89,4 +89,9 @@ namespace FacebookConnector
 	{
 	}
 
+
+	/// <summary>The schema of a table a replication log is begun for (ChangeListener.BeginReplicationLog).</summary>
+	internal class TableSchema
+	{
+	}
 }
