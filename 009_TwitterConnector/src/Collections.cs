@@ -104,7 +104,17 @@ namespace Twitter.Connector
     /// </summary>
     internal class ItemList
     {
-        private readonly List<object> items = new List<object>();
+        private readonly List<object> items;
+
+        public ItemList()
+        {
+            items = new List<object>();
+        }
+
+        public ItemList(int capacity)
+        {
+            items = new List<object>(capacity);
+        }
 
         public void Add(object item)
         {
@@ -135,9 +145,61 @@ namespace Twitter.Connector
     /// <summary>
     /// Typed list used for collected results: Add, DH (item at index) and w (count).
     /// </summary>
-    internal class IResultSink<T>
+    internal class IResultSink<T> : IEnumerable<T>
     {
         private readonly List<T> items = new List<T>();
+
+        public IResultSink()
+        {
+        }
+
+        private IResultSink(IEnumerable<T> items)
+        {
+            this.items.AddRange(items);
+        }
+
+        /// <summary>A list the engine hands out (the connection's property names) as a sink.</summary>
+        public static implicit operator IResultSink<T>(ODataProvider.ValueList<T> list)
+        {
+            return new IResultSink<T>(list);
+        }
+
+        public bool Contains(T item)
+        {
+            return items.Contains(item);
+        }
+
+        /// <summary>The items as an array (M; o for an array of the given element type).</summary>
+        public T[] M()
+        {
+            return items.ToArray();
+        }
+
+        public T[] o(Type elementType)
+        {
+            return items.ToArray();
+        }
+
+        /// <summary>Adds every item of another sink.</summary>
+        public void Y(IResultSink<T> other)
+        {
+            items.AddRange(other.items);
+        }
+
+        internal List<T> ToList()
+        {
+            return new List<T>(items);
+        }
+
+        public IEnumerator<T> GetEnumerator()
+        {
+            return items.GetEnumerator();
+        }
+
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return items.GetEnumerator();
+        }
 
         public void Add(T item)
         {

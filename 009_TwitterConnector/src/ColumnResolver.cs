@@ -12,11 +12,57 @@ namespace Twitter.Connector
     /// </summary>
     internal class ColumnSource
     {
-        private readonly ColumnInfo[] columns;
+        private ColumnInfo[] columns;
 
         public ColumnSource(ColumnInfo[] columns)
         {
             this.columns = columns ?? new ColumnInfo[0];
+        }
+
+        public ColumnSource() : this(null)
+        {
+        }
+
+        /// <summary>The columns, as an array.</summary>
+        public ColumnInfo[] r()
+        {
+            return (ColumnInfo[])columns.Clone();
+        }
+
+        /// <summary>The index of the column named so, or -1.</summary>
+        public int q(string name, string table)
+        {
+            return GetColumnIndex(name);
+        }
+
+        /// <summary>The number of columns, the column at an index, whether it is a key, its name.</summary>
+        public int i() { return columns.Length; }
+        public ColumnInfo N(int index) { return columns[index]; }
+        public bool Li(int index) { return columns[index].GetIsKey(); }
+        public string B(int index) { return columns[index].GetColumnName(); }
+
+        /// <summary>Adds a column.</summary>
+        public void K(ColumnInfo column)
+        {
+            List<ColumnInfo> list = new List<ColumnInfo>(columns);
+            list.Add(column);
+            columns = list.ToArray();
+        }
+
+        /// <summary>
+        /// Keeps the columns whose field (SchemaName, TableName, ColumnName) matches: match type 5
+        /// a LIKE pattern, any other equal without regard to case.
+        /// </summary>
+        public void J(int matchType, string pattern, string field)
+        {
+            List<ColumnInfo> kept = new List<ColumnInfo>();
+            foreach (ColumnInfo c in columns)
+            {
+                string value = field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : field == "CatalogName" ? c.GetCatalogName() : c.GetColumnName();
+                if (matchType == 5 ? Ca.Y(value, pattern) : StringHelper.PB(value, pattern))
+                    kept.Add(c);
+            }
+            columns = kept.ToArray();
         }
 
         /// <summary>The index of the column, without regard to case, or -1.</summary>
@@ -86,6 +132,63 @@ namespace Twitter.Connector
         public static ColumnInfo GetColumn(string name, ColumnSource columns)
         {
             return columns.Get(columns.GetColumnIndex(name));
+        }
+
+        /// <summary>
+        /// The values the criteria give a column: the right side of each comparison of the column,
+        /// under AND and OR; null for no criteria.
+        /// </summary>
+        public static SqlExpression[] U(SqlExpression criteria, string column)
+        {
+            if (criteria == null)
+                return null;
+            List<SqlExpression> values = new List<SqlExpression>();
+            Collect(criteria, column, false, values, false);
+            return values.ToArray();
+        }
+
+        /// <summary>
+        /// The value the criteria give a column: the right side of the first comparison of the
+        /// column (of the first LIKE when pattern is set), or null.
+        /// </summary>
+        public static SqlExpression w(SqlExpression criteria, string column, bool pattern)
+        {
+            if (criteria == null)
+                return null;
+            List<SqlExpression> values = new List<SqlExpression>();
+            Collect(criteria, column, pattern, values, true);
+            return values.Count == 0 ? null : values[0];
+        }
+
+        private static void Collect(SqlExpression node, string column, bool likeOnly, List<SqlExpression> values, bool first)
+        {
+            if (first && values.Count > 0)
+                return;
+            SqlCriteria criteria = node as SqlCriteria;
+            if (criteria != null)
+            {
+                SqlGeneralColumn left = criteria.GetLeft() as SqlGeneralColumn;
+                if (left != null && StringHelper.PB(left.GetColumnName(), column) && (!likeOnly || criteria.GetOperator() == ComparisonType.LIKE))
+                    values.Add(criteria.GetRight());
+                return;
+            }
+            SqlCondition condition = node as SqlCondition;
+            if (condition != null)
+            {
+                Collect(condition.GetLeft(), column, likeOnly, values, first);
+                Collect(condition.GetRight(), column, likeOnly, values, first);
+            }
+        }
+
+        /// <summary>The parameter of that name ('@' left out on either side), or null.</summary>
+        public static QueryParameter M(QueryParameterCollection parameters, string name)
+        {
+            if (parameters == null || name == null)
+                return null;
+            foreach (QueryParameter p in parameters)
+                if (p != null && string.Equals(p.GetName().TrimStart('@'), name.TrimStart('@'), StringComparison.OrdinalIgnoreCase))
+                    return p;
+            return null;
         }
 
         private static readonly Regex Attr = new Regex("<attr\\s([^>]*?)/?>", RegexOptions.Singleline);

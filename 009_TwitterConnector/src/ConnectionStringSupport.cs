@@ -123,5 +123,10 @@ namespace Twitter.Connector
         {
             return string.Format(CultureInfo.InvariantCulture, format, args);
         }
+
+        public static string V(string format, object[] args)
+        {
+            return Format(format, args);
+        }
     }
 }

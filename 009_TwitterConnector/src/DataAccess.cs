@@ -14,7 +14,8 @@ namespace Twitter.Connector
     /// order: mirorel:set puts an input value, mirorel:throw raises its error, mirorel:call runs
     /// the operation registered under the call's name (twitteradoOperation: the key ending in
     /// TWITTERADOOPS.OPERATION) on the inputs, and its rows are the result. Equality criteria of the WHERE clause and the
-    /// procedure's parameters are inputs too.
+    /// procedure's parameters are inputs too. The sys_* metadata tables go on to the next layer,
+    /// the metadata tables (MetadataDataAccess) when the chain names none.
     /// </summary>
     internal class BaseDataAccess : ProxyIDataAccess
     {
@@ -22,7 +23,7 @@ namespace Twitter.Connector
         private static readonly Regex Pair = new Regex("([\\w:#.]+)\\s*=\\s*(?:\"([^\"]*)\"|([^\\s\"/>]+))", RegexOptions.Singleline);
         private readonly ConnectionInfo connection;
 
-        public BaseDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next)
+        public BaseDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next ?? new MetadataDataAccess(connection))
         {
             this.connection = connection as ConnectionInfo;
         }
@@ -30,7 +31,9 @@ namespace Twitter.Connector
         public override DbOption GetDbOption() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
         public override TableInfo[] GetTables(string catalog, string schema, string table) { return connection.GetTables(catalog, schema, table); }
         public override TableInfo[] GetViews(string catalog, string schema, string view) { return connection.GetViews(catalog, schema, view); }
-        public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
+        public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return IsSystemTable(table) ? GetNext().GetColumns(catalog, schema, table) : connection.GetColumns(catalog, schema, table); }
+
+        private static bool IsSystemTable(string name) { return name != null && name.StartsWith("sys_", StringComparison.OrdinalIgnoreCase); }
         public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return connection.GetProcedures(catalog, schema, procedure); }
         public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return connection.GetProcedureParameters(catalog, schema, procedure); }
 
@@ -56,6 +59,8 @@ namespace Twitter.Connector
             else
             {
                 SqlTable table = query.GetStatement().GetTable();
+                if (table != null && IsSystemTable(table.GetName()))
+                    return GetNext().ExecuteQuery(sqlQuery, parameters, behavior);
                 script = SchemaCatalog.Instance().Lookup(table.GetName() + ".RSD");
                 if (script == null)
                     throw new ConnectorException("", "The table [" + table.GetName() + "] does not exist.");

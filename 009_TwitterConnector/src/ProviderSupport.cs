@@ -74,6 +74,33 @@ namespace Twitter.Connector
             }
         }
 
+        /// <summary>The mode of M that adds a row at the end.</summary>
+        public const int e = 0;
+
+        /// <summary>Adds a row of eleven values.</summary>
+        public void M(string[] values, int mode)
+        {
+            RecordAdapter row = new RecordAdapter();
+            for (int c = 0; c < Columns.Length && c < values.Length; c++)
+                row.eP(Columns[c], values[c]);
+            rows.Add(row);
+        }
+
+        /// <summary>Orders the rows by their connection-string key.</summary>
+        public void U()
+        {
+            rows.Sort((a, b) => string.Compare(a.LL("PropertyName"), b.LL("PropertyName"), StringComparison.OrdinalIgnoreCase));
+        }
+
+        /// <summary>The rows.</summary>
+        public IResultSink<ExecutionContext2> w()
+        {
+            IResultSink<ExecutionContext2> sink = new IResultSink<ExecutionContext2>();
+            foreach (ExecutionContext2 row in rows)
+                sink.Add(row);
+            return sink;
+        }
+
         /// <summary>The number of properties.</summary>
         public int i()
         {

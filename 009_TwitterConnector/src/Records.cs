@@ -26,6 +26,22 @@ namespace Twitter.Connector
     {
         protected readonly List<ItemAttribute> attributes = new List<ItemAttribute>();
 
+        public Item()
+        {
+        }
+
+        /// <summary>A record of positional values under the names of a column map (name to position).</summary>
+        public Item(string prefix, xVC row)
+        {
+            foreach (string name in row.Map.Keys)
+            {
+                int position = (int)row.Map.q(name);
+                object value = position < row.Values.G() ? row.Values.h(position) : null;
+                if (value != null)
+                    attributes.Add(new ItemAttribute(prefix + name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)));
+            }
+        }
+
         /// <summary>The number of values held under name.</summary>
         public int i(string name)
         {
@@ -182,6 +198,15 @@ namespace Twitter.Connector
     /// </summary>
     internal class RecordAdapter : ExecutionContext2
     {
+        public RecordAdapter()
+        {
+        }
+
+        /// <summary>A record with the values of another.</summary>
+        public RecordAdapter(Item item, bool readOnly)
+        {
+            X(item.i());
+        }
         public Item B()
         {
             return this;

@@ -11,6 +11,30 @@ namespace Twitter.Connector
     internal static class StringHelper
     {
         public static bool Ry(string s) { return string.IsNullOrEmpty(s); }
+
+        /// <summary>A name as the connection keeps its properties: lower case.</summary>
+        public static string Rp(string s) { return s == null ? null : s.ToLowerInvariant(); }
+
+        /// <summary>The LIKE pattern of a filter value, as Ca matches it.</summary>
+        public static string RS(string s) { return s; }
+
+        /// <summary>
+        /// Whether a LIKE pattern needs matching (it holds an unescaped '%' or '_'); when it does
+        /// not, the builder (when given) gets the pattern's plain text.
+        /// </summary>
+        public static bool Us(string pattern, TextBuilder plain)
+        {
+            if (plain != null) plain.SetLength(0);
+            if (pattern == null) return false;
+            for (int i = 0; i < pattern.Length; i++)
+            {
+                char c = pattern[i];
+                if (c == '\\' && i + 1 < pattern.Length) { i++; if (plain != null) plain.Ft(pattern[i]); continue; }
+                if (c == '%' || c == '_') return true;
+                if (plain != null) plain.Ft(c);
+            }
+            return false;
+        }
         public static bool IsNullOrEmpty(string s) { return string.IsNullOrEmpty(s); }
         public static bool IsEmpty(string s) { return string.IsNullOrEmpty(s); }
         public static bool IsNull(string s) { return s == null; }
@@ -177,6 +201,11 @@ namespace Twitter.Connector
             this.code = code;
         }
 
+        public ConnectorException(string code, string message, Exception inner) : base(message, inner)
+        {
+            this.code = code;
+        }
+
         public string GetCode()
         {
             return code;
@@ -234,6 +263,11 @@ namespace Twitter.Connector
     internal static class ErrorFormatter
     {
         public static string GetExceptionMessage(Exception ex)
+        {
+            return StringHelper.KL(ex);
+        }
+
+        public static string r(Exception ex)
         {
             return StringHelper.KL(ex);
         }

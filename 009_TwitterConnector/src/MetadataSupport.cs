@@ -1,0 +1,592 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Text;
+using System.Text.RegularExpressions;
+
+using EvdeFen.Sql;
+
+namespace Twitter.Connector
+{
+    /// <summary>The metadata tables answer a whole query themselves: the result is complete.</summary>
+    internal sealed class FC : QueryEvaluationResult
+    {
+        public FC(SQLQuery query) : base(query) { }
+    }
+
+    /// <summary>The errors of the metadata tables: B makes one with its HTTP-like code.</summary>
+    internal static class hC
+    {
+        public static ConnectorException B(int code, string message)
+        {
+            return new ConnectorException(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
+        }
+    }
+
+    /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly, 2).</summary>
+    internal static class oo
+    {
+        public static bool G(int behavior) { return (behavior & 2) != 0; }
+    }
+
+    /// <summary>Makes an empty row of a metadata table (o).</summary>
+    internal static class yh
+    {
+        public static ExecutionContext2 o() { return new RecordAdapter(); }
+    }
+
+    /// <summary>The type name of an engine data type, as schema scripts write it (V).</summary>
+    internal static class IC
+    {
+        public static string V(int dataType)
+        {
+            switch (dataType)
+            {
+                case ColumnInfo.DATA_TYPE_BOOLEAN: return "boolean";
+                case ColumnInfo.DATA_TYPE_INTEGER: case ColumnInfo.DATA_TYPE_SMALLINT: case ColumnInfo.DATA_TYPE_TINYINT: return "int";
+                case ColumnInfo.DATA_TYPE_BIGINT: return "long";
+                case ColumnInfo.DATA_TYPE_DATE: return "date";
+                case ColumnInfo.DATA_TYPE_TIMESTAMP: return "datetime";
+                case ColumnInfo.DATA_TYPE_TIME: return "time";
+                case ColumnInfo.DATA_TYPE_DECIMAL: return "decimal";
+                case ColumnInfo.DATA_TYPE_DOUBLE: return "double";
+                case ColumnInfo.DATA_TYPE_FLOAT: return "float";
+                case ColumnInfo.DATA_TYPE_BINARY: return "binary";
+                default: return "string";
+            }
+        }
+    }
+
+    /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case (Y).</summary>
+    internal static class Ca
+    {
+        public static bool Y(string value, string pattern)
+        {
+            if (pattern == null || value == null)
+                return false;
+            StringBuilder regex = new StringBuilder("^");
+            for (int i = 0; i < pattern.Length; i++)
+            {
+                char c = pattern[i];
+                if (c == '\\' && i + 1 < pattern.Length) regex.Append(Regex.Escape(pattern[++i].ToString()));
+                else if (c == '%') regex.Append(".*");
+                else if (c == '_') regex.Append('.');
+                else regex.Append(Regex.Escape(c.ToString()));
+            }
+            return Regex.IsMatch(value, regex.Append('$').ToString(), RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        }
+    }
+
+    /// <summary>Whether an expression is a parameter (@name) (B).</summary>
+    internal static class lr
+    {
+        public static bool B(SqlExpression expression)
+        {
+            SqlValueExpression value = expression as SqlValueExpression;
+            return value != null && value.IsParameter();
+        }
+    }
+
+    /// <summary>
+    /// The encoded message texts of the part (BVr: the text of an id). They are hidden data and
+    /// are not decoded here: the given text comes back as it is.
+    /// </summary>
+    internal static class VI
+    {
+        public static string BVr(string text, int id) { return text; }
+    }
+
+    /// <summary>
+    /// The column factory of the metadata tables: L makes a column of a sys_ table (its place,
+    /// size and type name, key, nullable, hidden, description, reference, default, read-only,
+    /// extra information, auto-increment), t the same with extra information from a bag; w reads
+    /// the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs that name a
+    /// table, T tells whether a column is among them.
+    /// </summary>
+    internal static class Fj
+    {
+        public static ColumnInfo L(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+            bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
+            SharePointProvider.RequestParameters extra, bool isAutoIncrement)
+        {
+            return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), StringHelper.Pm(size, 0), 0, 0, typeName,
+                false, false, StringHelper.PL(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+        }
+
+        public static ColumnInfo t(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+            bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
+            SharePointProvider.RequestParameters extra, bool isAutoIncrement, bool isDbGenerated, object source, ItemBag extraInfo)
+        {
+            SharePointProvider.RequestParameters values = new SharePointProvider.RequestParameters();
+            if (extraInfo != null)
+                foreach (string key in extraInfo.Keys)
+                    values.Add(key, extraInfo.q(key));
+            return L(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+        }
+
+        public static IResultSink<string[]> w(string setting, string table)
+        {
+            IResultSink<string[]> pairs = new IResultSink<string[]>();
+            if (StringHelper.Ry(setting))
+                return pairs;
+            foreach (string item in setting.Split(','))
+            {
+                int eq = item.IndexOf('=');
+                if (eq <= 0)
+                    continue;
+                string t = item.Substring(0, eq).Trim();
+                string c = item.Substring(eq + 1).Trim();
+                if (t == "*" || StringHelper.PB(t, table))
+                    pairs.Add(new string[] { t, c });
+            }
+            return pairs;
+        }
+
+        public static bool T(IResultSink<string[]> pairs, string column)
+        {
+            foreach (string[] pair in pairs)
+                if (pair[1] == "*" || StringHelper.PB(pair[1], column))
+                    return true;
+            return false;
+        }
+
+        private static int DataType(string typeName)
+        {
+            switch ((typeName ?? "").ToLowerInvariant())
+            {
+                case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
+                case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;
+                case "long": case "bigint": return ColumnInfo.DATA_TYPE_BIGINT;
+                case "date": return ColumnInfo.DATA_TYPE_DATE;
+                case "datetime": case "timestamp": return ColumnInfo.DATA_TYPE_TIMESTAMP;
+                case "time": return ColumnInfo.DATA_TYPE_TIME;
+                case "decimal": return ColumnInfo.DATA_TYPE_DECIMAL;
+                case "double": return ColumnInfo.DATA_TYPE_DOUBLE;
+                case "float": return ColumnInfo.DATA_TYPE_FLOAT;
+                default: return ColumnInfo.DATA_TYPE_VARCHAR;
+            }
+        }
+    }
+
+    /// <summary>
+    /// A list of metadata items whose fields can be filtered: J keeps the items whose field
+    /// matches (match type 5: LIKE pattern; any other: equal without regard to case), i is the
+    /// count, U sorts by catalog, schema and name.
+    /// </summary>
+    internal abstract class MetadataList<T>
+    {
+        protected readonly List<T> items;
+
+        protected MetadataList(T[] items)
+        {
+            this.items = new List<T>(items ?? new T[0]);
+        }
+
+        protected abstract string Field(T item, string field);
+
+        public void J(int matchType, string pattern, string field)
+        {
+            items.RemoveAll(item => matchType == 5 ? !Ca.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
+        }
+
+        public int i() { return items.Count; }
+
+        public void U()
+        {
+            List<T> sorted = new List<T>(items);
+            sorted.Sort((a, b) =>
+            {
+                int r = string.Compare(Field(a, "CatalogName"), Field(b, "CatalogName"), StringComparison.OrdinalIgnoreCase);
+                if (r == 0) r = string.Compare(Field(a, "SchemaName"), Field(b, "SchemaName"), StringComparison.OrdinalIgnoreCase);
+                return r != 0 ? r : string.Compare(Field(a, null), Field(b, null), StringComparison.OrdinalIgnoreCase);
+            });
+            items.Clear();
+            items.AddRange(sorted);
+        }
+    }
+
+    /// <summary>Tables and views (a gives one).</summary>
+    internal sealed class yy : MetadataList<TableInfo>
+    {
+        public yy(TableInfo[] tables) : base(tables) { }
+        public TableInfo a(int index) { return items[index]; }
+        internal void Add(TableInfo[] tables) { items.AddRange(tables ?? new TableInfo[0]); }
+        internal void RemoveHidden() { items.RemoveAll(t => t.GetIsHidden()); }
+
+        protected override string Field(TableInfo t, string field)
+        {
+            switch (field)
+            {
+                case "CatalogName": return t.GetCatalogName();
+                case "SchemaName": return t.GetSchemaName();
+                case "TableType": return t.GetTableType();
+                default: return t.GetTableName();
+            }
+        }
+    }
+
+    /// <summary>Indexes (l gives one).</summary>
+    internal sealed class Pq : MetadataList<IndexInfo>
+    {
+        public Pq(IndexInfo[] indexes) : base(indexes) { }
+        public IndexInfo l(int index) { return items[index]; }
+
+        protected override string Field(IndexInfo t, string field)
+        {
+            switch (field)
+            {
+                case "CatalogName": return t.GetCatalogName();
+                case "SchemaName": return t.GetSchemaName();
+                case "TableName": return t.GetTableName();
+                default: return t.GetIndexName();
+            }
+        }
+    }
+
+    /// <summary>Procedures (a gives one).</summary>
+    internal sealed class yq : MetadataList<SpInfo>
+    {
+        public yq(SpInfo[] procedures) : base(procedures) { }
+        public SpInfo a(int index) { return items[index]; }
+
+        protected override string Field(SpInfo t, string field)
+        {
+            switch (field)
+            {
+                case "CatalogName": return t.GetCatalogName();
+                case "SchemaName": return t.GetSchemaName();
+                case "ProcedureType": return t.GetProcedureType();
+                default: return t.GetProcedureName();
+            }
+        }
+    }
+
+    /// <summary>Procedure parameters (Y gives one; ColumnName is the parameter's name).</summary>
+    internal sealed class yT : MetadataList<SpParameterInfo>
+    {
+        public yT(SpParameterInfo[] parameters) : base(parameters) { }
+        public SpParameterInfo Y(int index) { return items[index]; }
+
+        protected override string Field(SpParameterInfo t, string field)
+        {
+            switch (field)
+            {
+                case "CatalogName": return t.GetCatalogName();
+                case "SchemaName": return t.GetSchemaName();
+                case "ColumnName": return t.GetParameterName();
+                default: return t.GetProcedureName();
+            }
+        }
+    }
+
+    /// <summary>How tables are listed: expand catalogs and schemas (J), include hidden ones (g), sort (R).</summary>
+    internal sealed class oq
+    {
+        public bool J;
+        public bool g;
+        public bool R;
+    }
+
+    /// <summary>How columns are described: resolved types (U), hidden ones (B), pseudo columns (C), the API call column (m).</summary>
+    internal sealed class oT
+    {
+        public bool U;
+        public bool B;
+        public bool C;
+        public bool m;
+    }
+
+    /// <summary>
+    /// A row of positional values (the values of ItemList) under the column names of a map
+    /// (name to position).
+    /// </summary>
+    internal sealed class xVC
+    {
+        public readonly ItemBag Map;
+        public readonly ItemList Values;
+
+        public xVC(bool ignoreCase, ItemBag map, ItemList values, object extra)
+        {
+            Map = map;
+            Values = values;
+        }
+    }
+
+    /// <summary>
+    /// The last INSERT, UPDATE or DELETE of a connection: its table (N), the rows the service
+    /// gave back (p), its batch id (a) and its statement (J); sys_identity reads it.
+    /// </summary>
+    internal sealed class wP
+    {
+        private readonly SqlTable table;
+        private readonly IResultSink<ExecutionContext2> rows;
+        private readonly string batch;
+        private readonly SqlParser statement;
+
+        public wP(SqlTable table, IResultSink<ExecutionContext2> rows, string batch, SqlParser statement)
+        {
+            this.table = table;
+            this.rows = rows;
+            this.batch = batch;
+            this.statement = statement;
+        }
+
+        public SqlTable N() { return table; }
+        public IResultSink<ExecutionContext2> p() { return rows; }
+        public string a() { return batch; }
+        public SqlParser J() { return statement; }
+    }
+
+    /// <summary>Runs a query for the metadata: r gives the result of reading a whole table.</summary>
+    internal sealed class aI
+    {
+        private readonly ConnectionInfo connection;
+        public aI(ConnectionInfo connection) { this.connection = connection; }
+
+        public IResultSet r(string table)
+        {
+            return connection.Rc().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+        }
+    }
+
+    /// <summary>
+    /// One query a connection ran or runs (sys_querystats): its id (t), connection id (b), SQL
+    /// (P), whether it still runs (e), its start (W) and the rows it affected (U).
+    /// </summary>
+    internal sealed class mm
+    {
+        public string t;
+        public string b;
+        public string P;
+        public bool e;
+        public DateTimeValue W;
+        public long U;
+    }
+
+    /// <summary>
+    /// Keeps the queries the connections run: Start registers one, End marks it done with its
+    /// row count, B lists them for a connection id and a query id (null for any).
+    /// </summary>
+    internal static class mV
+    {
+        private static readonly List<mm> queries = new List<mm>();
+        private static int lastId;
+
+        public static mm Start(string connectionId, string sql)
+        {
+            mm q = new mm();
+            lock (queries)
+            {
+                q.t = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
+                q.b = connectionId;
+                q.P = sql;
+                q.e = true;
+                q.W = new DateTimeValue();
+                queries.Add(q);
+            }
+            return q;
+        }
+
+        public static void End(mm query, long affectedRows)
+        {
+            lock (queries)
+            {
+                query.e = false;
+                query.U = affectedRows;
+            }
+        }
+
+        public static mm[] B(string connectionId, string queryId)
+        {
+            lock (queries)
+            {
+                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.b == connectionId) && (StringHelper.Ry(queryId) || q.t == queryId)).ToArray();
+            }
+        }
+    }
+
+    /// <summary>
+    /// The status of the REPLICATE jobs a connection ran (sys_syncstatus): U gives the reader for
+    /// a connection's replication cache, r narrows it to one statement, B moves to the next job.
+    /// The provider keeps no replication cache (its cache writers are not in the build), so
+    /// there are no jobs to report.
+    /// </summary>
+    internal sealed class mS
+    {
+        private mS() { }
+        public static mS U(ConnectionInfo connection, object cache) { return new mS(); }
+        public void r(SqlReplicateStatement replicate) { }
+        public bool B() { return false; }
+        public string q() { return null; }
+        public string N() { return null; }
+        public string U() { return null; }
+        public string i() { return null; }
+        public string a() { return null; }
+        public DateTimeValue w() { return null; }
+        public DateTimeValue Y() { return null; }
+        public long d() { return 0; }
+        public string K() { return null; }
+        public string V() { return null; }
+    }
+
+    /// <summary>
+    /// Resolves the column references of a metadata query: f takes the columns of the query's
+    /// table (by lower-case table name), Find gives a column of it.
+    /// </summary>
+    internal sealed class Tm
+    {
+        private IndexTable<string, ColumnSource> tables = new IndexTable<string, ColumnSource>();
+        public Tm(ConnectionInfo connection) { }
+        public void f(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
+
+        public ColumnInfo Find(string table, string column)
+        {
+            ColumnSource columns = table == null ? null : tables.M(table.ToLower());
+            if (columns == null && tables.B() > 0)
+            {
+                Cursor keys = tables.i();
+                keys.LH();
+                columns = tables.M((string)keys.Lg());
+            }
+            return columns == null ? null : ColumnResolver.GetColumn(column, columns);
+        }
+    }
+
+    /// <summary>
+    /// Walks a metadata query and checks that each column it names is a column of the table; an
+    /// unknown column fails the query.
+    /// </summary>
+    internal sealed class Fu : ISqlQueryVisitor
+    {
+        private readonly Tm resolver;
+        private readonly string table;
+
+        public Fu(ConnectionInfo connection, Tm resolver, string catalog, string schema, string table, IndexTable<string, ColumnSource> tableColumns)
+        {
+            this.resolver = resolver;
+            this.table = table;
+        }
+
+        public void Visit(SqlStatement statement) { }
+        public void Visit(SqlTable t) { }
+        public void Visit(SqlConditionNode condition) { }
+
+        public void Visit(SqlColumn column)
+        {
+            if (column is SqlGeneralColumn && resolver.Find(table, column.GetColumnName()) == null)
+                throw hC.B(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
+        }
+    }
+
+    /// <summary>
+    /// The rows of a metadata table read as a result: the statement's columns (all for *) of the
+    /// table's layout, each read from a row by its name.
+    /// </summary>
+    internal sealed class VS : RowResultSet
+    {
+        public VS(IResultSink<ExecutionContext2> rows, SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
+            : base(Chosen(select, connection, columns), rows.ToList())
+        {
+        }
+
+        private static ColumnInfo[] Chosen(SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
+        {
+            if (columns == null && select != null)
+                columns = new ColumnSource(new MetadataDataAccess(connection).GetColumns(null, null, select.GetTableName()));
+            List<ColumnInfo> chosen = new List<ColumnInfo>();
+            if (columns == null)
+                return chosen.ToArray();
+            bool all = select == null || select.GetColumns() == null || select.GetColumns().Size() == 0;
+            if (!all)
+                foreach (SqlColumn c in select.GetColumns())
+                    if (c is SqlWildcardColumn)
+                        all = true;
+            if (all)
+                chosen.AddRange(columns.r());
+            else
+                foreach (SqlColumn c in select.GetColumns())
+                    chosen.Add(ColumnResolver.GetColumn(c.GetColumnName(), columns));
+            return chosen.ToArray();
+        }
+    }
+
+    /// <summary>The metadata's questions to the connection: options, catalogs, tables, columns, procedures, indexes and keys.</summary>
+    internal partial class ConnectionInfo
+    {
+        private wP lastWrite;
+
+        public IDataTypeExtension oI() { return null; }
+        public DbOption oh() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
+        public bool bO(DbOptions option, bool defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(option, defaultValue); }
+        public string bk(DbOptions option, string defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsString(option, defaultValue); }
+        public object DH(DbOptions option) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option); }
+
+        public string DF(DbOptions option)
+        {
+            string[] values = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsStringArray(option, null);
+            return values == null ? null : string.Join(",", values);
+        }
+
+        /// <summary>Whether the provider supports a feature (ProviderInfo.GetSupportedFeatures).</summary>
+        public bool Ds(string feature)
+        {
+            return ("," + ProviderInfo.GetSupportedFeatures() + ",").IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0;
+        }
+
+        /// <summary>Writes a line to the connection's log at a level.</summary>
+        public void bQ(string message, int level) { GetLogger().Log(level, "", message); }
+
+        /// <summary>The data access chain of the connection.</summary>
+        public IDataAccess Rc() { return TwitterProviderSetup.CreateDataAccess(this, DataAccessOptions.Default); }
+
+        public CatalogInfo[] G() { return new CatalogInfo[] { new CatalogInfo(Catalog, null) }; }
+        public SchemaInfo[] B(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
+
+        /// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
+        public yy O(string catalog, string schema, string table, string[] types, oq options)
+        {
+            yy tables = new yy(new TableInfo[0]);
+            if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
+            if (types == null || Array.Exists(types, t => StringHelper.PB(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
+            if (!options.g) tables.RemoveHidden();
+            if (options.R) tables.U();
+            return tables;
+        }
+
+        public yy w(string catalog, string schema, string table, string[] types, oq options) { return O(catalog, schema, table, types, options); }
+        public yy T(string catalog, string schema, string view) { return new yy(GetViews(catalog, schema, view)); }
+
+        public yy M(string catalog, string schema, string table, bool hidden)
+        {
+            yy tables = new yy(GetTables(catalog, schema, table));
+            tables.Add(GetViews(catalog, schema, table));
+            return tables;
+        }
+
+        public Pq w(string catalog, string schema, string table) { return new Pq(Rc().GetIndexes(catalog, schema, table)); }
+        public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(GetColumns(catalog, schema, table)); }
+
+        /// <summary>A table's columns, without hidden ones unless asked (options.B).</summary>
+        public ColumnInfo[] V(string catalog, string schema, string table, oT options)
+        {
+            List<ColumnInfo> columns = new List<ColumnInfo>(GetColumns(catalog, schema, table));
+            if (!options.B) columns.RemoveAll(c => c.GetIsHidden());
+            return columns.ToArray();
+        }
+
+        /// <summary>The foreign keys of a table (type 1: imported, 2: exported): the scripts declare none.</summary>
+        public ForeignKeyInfo[] C(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
+
+        public yq o(string catalog, string schema, string procedure, bool hidden) { return new yq(GetProcedures(catalog, schema, procedure)); }
+        public yT r(string catalog, string schema, string procedure) { return new yT(GetProcedureParameters(catalog, schema, procedure)); }
+
+        /// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
+        public wP RR() { return lastWrite; }
+        internal void SetLastWrite(wP write) { lastWrite = write; }
+
+        public aI N() { return new aI(this); }
+
+        /// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
+        public object rh() { return null; }
+    }
+}
