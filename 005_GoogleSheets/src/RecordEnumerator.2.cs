@@ -115,12 +115,5 @@ namespace GoogleSheets
             return false;
         }
 
-        private int index;
-
-        private int length;
-
-        private readonly string[] items;
-
-        private bool filterEnabled;
     }
 }

@@ -16,5 +16,8 @@ namespace GoogleSheets
         private int length;
         private readonly string[] items;
         private bool filterEnabled;
+
+        /// <summary>The first value of the current row (its name; Column1... give the others).</summary>
+        public object Current { get { return this.items[this.index]; } }
     }
 }
