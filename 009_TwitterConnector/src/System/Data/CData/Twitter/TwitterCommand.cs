@@ -169,7 +169,18 @@ namespace System.Data.CData.Twitter
                 throw new InvalidOperationException("The connection is not open.");
             string text = commandType == CommandType.StoredProcedure ? "EXEC " + commandText : commandText;
             SqlParser query = SqlParser.Parse(text);
-            return connection.GetDataAccess().ExecuteQuery(new SQLQuery(query, (int)commandType), DeriveParameters(), (int)behavior);
+            // Each statement is kept in the query registry that sys_querystats lists.
+            mm stat = mV.Start(connection.DataConnection.GetConnectionProperty("_userconnection"), text);
+            IResultSet result = null;
+            try
+            {
+                result = connection.GetDataAccess().ExecuteQuery(new SQLQuery(query, (int)commandType), DeriveParameters(), (int)behavior);
+                return result;
+            }
+            finally
+            {
+                mV.End(stat, result == null ? 0 : result.GetRowsAffected());
+            }
         }
 
         /// <summary>The command's parameters for the engine: name without '@', type, direction, value.</summary>
