@@ -16,6 +16,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class OH : ProxyIDataAccess {
 		private const string Operations = "MELMETRO.EXCHANGEADOOPS.";
+		private const string GraphOperations = "MELMETRO.OUTLOOKADOOPS.";
 
 		public OH(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
@@ -29,7 +30,21 @@ namespace ceo190K {
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
 		public override SpInfo[] GetProcedures(string catalog, string schema, string procedure) { return connection.GetProcedures(catalog, schema, procedure); }
 		public override SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) { return connection.GetProcedureParameters(catalog, schema, procedure); }
-		public override void TestConnection() { Data.RunProcedure(Procedure(Operations + "TESTCONNECTION"), null); }
+		public override void TestConnection() { Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + "TESTCONNECTION"), null, GraphInput()); }
+
+		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph), whose statements run the OUTLOOKADOOPS procedures.</summary>
+		private bool Graph {
+			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
+		}
+
+		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
+		private IrX GraphInput() {
+			IrX values = new IrX();
+			if (Graph) {
+				values.yc("url", gIF.V(connection));
+			}
+			return values;
+		}
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
@@ -49,7 +64,7 @@ namespace ceo190K {
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
 				return new KN(connection).ExecuteQuery(query, parameters, behavior);
 			}
-			IrX values = new IrX();
+			IrX values = GraphInput();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
 				if (exec.GetColumns() != null) {
@@ -64,7 +79,7 @@ namespace ceo190K {
 						values.yc(p.GetName().TrimStart('@'), p.GetValueAsString());
 					}
 				}
-				IrX[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName())), parser, values);
+				IrX[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
 				List<ColumnInfo> columns = new List<ColumnInfo>();
 				foreach (IrX row in outputs) {
 					foreach (string output in row.nO()) {
@@ -89,13 +104,13 @@ namespace ceo190K {
 			bool attendees = ItW.I(table, "Calendar_RequiredAttendees") || ItW.I(table, "Calendar_OptionalAttendees");
 			string name;
 			switch (parser.GetStatementType()) {
-				case StatementType.SELECT: name = "SELECT"; break;
-				case StatementType.INSERT: name = attendees ? "INSERTUPDATEATTENDEES" : "ADD"; break;
-				case StatementType.UPDATE: name = attendees ? "INSERTUPDATEATTENDEES" : "UPDATE"; break;
-				case StatementType.DELETE: name = "DELETE"; break;
+				case StatementType.SELECT: name = Graph ? "EXECUTESEARCH" : "SELECT"; break;
+				case StatementType.INSERT: name = Graph ? "EXECUTEINSERT" : attendees ? "INSERTUPDATEATTENDEES" : "ADD"; break;
+				case StatementType.UPDATE: name = Graph ? "EXECUTEUPDATE" : attendees ? "INSERTUPDATEATTENDEES" : "UPDATE"; break;
+				case StatementType.DELETE: name = Graph ? "EXECUTEDELETE" : "DELETE"; break;
 				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
 			}
-			IrX[] rows = Data.RunProcedure(Procedure(Operations + name), parser, values);
+			IrX[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
 			if (parser.GetSelect() != null) {
 				return new ItemResultSet(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)), rows, -1, Data.awu);
 			}
@@ -106,18 +121,25 @@ namespace ceo190K {
 			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
 		}
 
-		/// <summary>The key a procedure's name is registered under (the key that ends in ".NAME").</summary>
-		private static string Named(string procedure) {
+		/// <summary>The key a procedure's name is registered under (the key that ends in ".NAME"; of the schema's operations first).</summary>
+		private static string Named(string procedure, bool graph) {
 			string suffix = "." + procedure.ToUpperInvariant();
+			string found = null;
 			foreach (string key in gVj.I.Keys) {
 				if (key.EndsWith(suffix, StringComparison.Ordinal)) {
-					return key;
+					if (key.StartsWith(graph ? GraphOperations : Operations, StringComparison.Ordinal)) {
+						return key;
+					}
+					found = found ?? key;
 				}
+			}
+			if (found != null) {
+				return found;
 			}
 			throw new bA("", XI.u("The stored procedure [{0}] does not exist.", procedure));
 		}
 
-		private static IW Procedure(string key) {
+		internal static IW Procedure(string key) {
 			Type type = gVj.I.E(key);
 			if (type == null) {
 				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));

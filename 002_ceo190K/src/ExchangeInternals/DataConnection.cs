@@ -294,6 +294,9 @@ namespace ceo190K {
 		}
 
 		public TableInfo[] GetTables(string catalog, string schema, string table) {
+			if (Graph) {
+				return Named(graphTables ?? (graphTables = GraphTables("LISTTABLES", "TABLE")), table);
+			}
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (string name in tables.Keys) {
 				if (AL.fM(table) || ItW.I(name, table)) {
@@ -304,7 +307,76 @@ namespace ceo190K {
 		}
 
 		public TableInfo[] GetViews(string catalog, string schema, string view) {
+			if (Graph) {
+				return Named(graphViews ?? (graphViews = GraphTables("LISTVIEWS", "VIEW")), view);
+			}
 			return new TableInfo[0];
+		}
+
+		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph): its tables, views and columns are what the Graph procedures list.</summary>
+		internal bool Graph {
+			get { return AL.tS(GetConnectionProperty("schema"), "msgraph"); }
+		}
+
+		private TableInfo[] graphTables;
+		private TableInfo[] graphViews;
+		private readonly Dictionary<string, ColumnInfo[]> graphColumns = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
+
+		private IrX[] RunGraph(string procedure, string table) {
+			IrX values = new IrX();
+			values.yc("url", gIF.V(this));
+			if (table != null) {
+				values.yc("tablename", table);
+			}
+			return RunProcedure(OH.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
+		}
+
+		private static TableInfo[] Named(TableInfo[] tables, string name) {
+			if (AL.fM(name)) {
+				return tables;
+			}
+			return Array.FindAll(tables, t => ItW.I(t.GetTableName(), name));
+		}
+
+		/// <summary>The tables or views a Graph procedure lists (TableName, Description and the other values as extra information).</summary>
+		private TableInfo[] GraphTables(string procedure, string type) {
+			List<TableInfo> found = new List<TableInfo>();
+			foreach (IrX row in RunGraph(procedure, null)) {
+				RequestParameters extra = new RequestParameters();
+				foreach (string name in row.nO()) {
+					if (name != "TableName" && name != "Description") {
+						extra.Add(name, row.nX(name));
+					}
+				}
+				found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), row.nX("TableName"), type, null, row.nX("Description"), false, extra));
+			}
+			return found.ToArray();
+		}
+
+		/// <summary>The columns LISTCOLUMNS gives a Graph table (ColumnName, DataTypeName, ColumnSize, IsKey, IsNullable, IsReadOnly, Description, References and the other values as extra information).</summary>
+		private ColumnInfo[] GraphColumns(string table) {
+			ColumnInfo[] known;
+			if (graphColumns.TryGetValue(table, out known)) {
+				return known;
+			}
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (IrX row in RunGraph("LISTCOLUMNS", table)) {
+				if (!AL.fM(row.nX("TableName")) && !ItW.I(row.nX("TableName"), table)) {
+					continue;
+				}
+				RequestParameters extra = new RequestParameters();
+				foreach (string name in row.nO()) {
+					if (name.StartsWith("other:") || name == "required" || name == "ispseudocolumn" || name == "References") {
+						extra.Add(name, row.nX(name));
+					}
+				}
+				string type = AL.tN(row.nX("DataTypeName"), "string");
+				bool key = AL.tH(row.nX("IsKey"), false);
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, dm.A(type), AL.tm(row.nX("ColumnSize"), 0),
+					AL.tm(row.nX("NumericPrecision"), 0), AL.tm(row.nX("NumericScale"), 0), type, false, true, false, AL.tH(row.nX("IsNullable"), true), AL.tH(row.nX("IsReadOnly"), false), key, false,
+					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
+			}
+			return graphColumns[table] = columns.ToArray();
 		}
 
 		/// <summary>The columns of a table; an unknown table is an error.</summary>
@@ -312,6 +384,12 @@ namespace ceo190K {
 			// The metadata tables (sys_...) are the metadata access's.
 			if (table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
 				return new KN(this).GetColumns(catalog, schema, table);
+			}
+			if (Graph) {
+				if (GetTables(catalog, schema, table).Length == 0 && GetViews(catalog, schema, table).Length == 0) {
+					throw new bA("", XI.u("The table [{0}] does not exist.", table));
+				}
+				return GraphColumns(table);
 			}
 			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
 				if (ItW.I(entry.Key, table)) {

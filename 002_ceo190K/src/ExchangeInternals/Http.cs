@@ -217,7 +217,7 @@ namespace ceo190K {
 			string method = settings.method;
 			byte[] payload = null;
 			string contentType = settings.contentType;
-			if (body != null) {
+			if (body != null && (body.Length > 0 || !AL.tS(settings.method, "GET"))) {
 				payload = Encoding.UTF8.GetBytes(body);
 			}
 			else if (form.Count > 0) {

@@ -41,7 +41,7 @@ namespace ceo190K {
 		}
 
 		public bool Has(string name) {
-			return name != null && values.ContainsKey(name);
+			return name != null && (values.ContainsKey(name) || (positional && index != null && index.ContainsKey(name)));
 		}
 
 		/// <summary>Sets an attribute; a name ending in '#' appends an indexed value.</summary>

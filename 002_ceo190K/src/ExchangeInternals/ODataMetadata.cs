@@ -160,7 +160,7 @@ namespace ceo190K {
 	/// with the refresh token); gIK.r says whether the connection signs in as an application, with
 	/// no signed-in user (me).
 	/// </summary>
-	internal static class gIF {
+	internal static partial class gIF {
 		public static ColumnInfo E(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
 				if (!AL.fM(column.GetExtraInfo("References"))) {

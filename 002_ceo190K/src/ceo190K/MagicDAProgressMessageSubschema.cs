@@ -8,10 +8,10 @@ namespace ceo190K {
     public void R(IKd output) {
       dda = false;
 
-      i(output, "EventInstances", "https://graph.microsoft.com/v1.0/me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+      i(output, "EventInstances", gIF.V((Nb)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
-      i(output, "MessageAttachments", "https://graph.microsoft.com/v1.0/me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
-      i(output, "EventAttachments", "https://graph.microsoft.com/v1.0/me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+      i(output, "MessageAttachments", gIF.V((Nb)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", gIF.V((Nb)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
     public static void i(IKd output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
@@ -107,8 +107,9 @@ namespace ceo190K {
       p(criteria);
     }
 
+    private Nb graph;
     public void u(IKd input) {
-      Nb connection = (Nb)input.nn("connection");
+      Nb connection = graph = (Nb)input.nn("connection");
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
       dju = djv.GetStatement().GetTableName();
@@ -177,7 +178,7 @@ namespace ceo190K {
     }
 
     public string B() {
-      string result = "https://graph.microsoft.com/v1.0/" + m() + BuildStatementPath();
+      string result = gIF.V(graph) + m() + BuildStatementPath();
       return result;
     }
 

@@ -19,10 +19,10 @@ namespace ceo190K
             this.dde = "4.0";
             gIF.I(this.w);
 
-            String uri = "https://graph.microsoft.com/v1.0/me";
+            String uri = gIF.V(this.ddd) + "me";
             if (gIK.r(this.ddd))
             {
-                uri = "https://graph.microsoft.com/v1.0/users?$top=1";
+                uri = gIF.V(this.ddd) + "users?$top=1";
             }
 
             Ij r1 = new Ij(this.w);

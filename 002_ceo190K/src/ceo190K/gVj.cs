@@ -20,13 +20,11 @@ namespace ceo190K
                 Sql.IDataAccess dt = new HA(connection, sq);
                 Sql.IDataAccess ignsa = new IPE(connection, dt);
                 Sql.IDataAccess svc = new YV(connection, ignsa);
-#if MSGRAPH // the Schema=MSGraph layer runs on the OData runtime, which is not in the build
                 if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
                 {
                     Sql.IDataAccess cs = new gVC(connection, svc);
                     return cs;
                 }
-#endif
                 return svc;
             }
 
@@ -61,7 +59,6 @@ namespace ceo190K
             I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(gIN));
             I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(gIX));
 
-#if MSGRAPH // the Schema=MSGraph procedures run on the OData runtime, which is not in the build
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(gIj));
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(gIt));
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(gIz));
@@ -75,7 +72,9 @@ namespace ceo190K
             I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(gVs));
             I.tk("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(gVV));
 
+#if CREATESCHEMA // Xg, which writes a table's schema file, is not in the first commit
             I.tk("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
+#endif
             I.tk("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(gIL));
             I.tk("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(gIr));
             I.tk("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(gIq));
@@ -86,7 +85,6 @@ namespace ceo190K
             I.tk("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(gVr));
             I.tk("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(gVq));
             I.tk("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(gVO));
-#endif
         }
 
         /// <summary>
@@ -100,9 +98,7 @@ namespace ceo190K
             optionsbldr.Config(Sql.DbOptions.HasEmbeddedOAuthToken, true);
             optionsbldr.Config(Sql.DbOptions.UseOAuth, "*");
 
-#if MSGRAPH // the per-schema options (gVt) name the Schema=MSGraph query classes of the OData runtime
             optionsbldr.Config(Sql.DbOptions.ProviderOptionsExtensionClass, typeof(gVt));
-#endif
         }
     }
 }

@@ -1,0 +1,283 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Web.Script.Serialization;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	internal static partial class gIF {
+		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
+		public static string V(IDataConnection connection) {
+			string root = connection == null ? null : connection.GetConnectionProperty("Server");
+			if (AL.fM(root)) {
+				root = "https://graph.microsoft.com/v1.0/";
+			}
+			return root.EndsWith("/") ? root : root + "/";
+		}
+	}
+
+	/// <summary>
+	/// EXECUTESEARCH: a SELECT on a Graph table: the Graph query translator (gVm) gives the URL of
+	/// the table for the signed-in user, a user or a group (or of one entity, an expansion such as an
+	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
+	/// JSON rows.
+	/// </summary>
+	internal class gIj : VtL, IW {
+		public new void R(IKd h) {
+			L(h);
+			gVm translator = new gVm();
+			translator.u(h);
+			SqlParser query = (SqlParser)h.nn("query");
+			translator.p(query.GetSelect().GetCriteria());
+			ddq = translator;
+			v = ddr = translator.B();
+			dds = AL.tN(translator.W(), "entityhref");
+			w.yh("format", "JSON");
+			dde = "4.0";
+			T(h);
+		}
+	}
+
+	/// <summary>
+	/// The Graph writes (EXECUTEINSERT, EXECUTEUPDATE, EXECUTEDELETE): the values of the statement
+	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
+	/// URL the Graph query translator gives; each entity the service returns is published.
+	/// </summary>
+	internal abstract class gIw : VtN, IW, HV {
+		protected internal gVm t;
+		protected internal string table;
+
+		public void R(IKd h) {
+			L(h);
+			t = new gVm();
+			t.u(h);
+			SqlParser query = (SqlParser)h.nn("query");
+			table = query.GetStatement().GetTableName();
+			if (query.GetStatement().GetCriteria() != null) {
+				t.p(query.GetStatement().GetCriteria());
+			}
+			w.yh("format", "JSON");
+			w.yh("odataversion", "4.0");
+			Properties(query);
+			Vzt service = new Vzt(new IKd(w, this));
+			service.yf("4.0");
+			service.yG("JSON");
+			Send(service);
+		}
+
+		protected abstract void Send(Vzt service);
+
+		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
+		private void Properties(SqlParser query) {
+			if (query.GetStatement().GetColumns() == null || query.GetStatementType() == StatementType.DELETE) return;
+			ColumnInfo[] columns = ms.j(ddd, table);
+			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
+				foreach (ColumnInfo info in columns) {
+					if (!ItW.I(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
+					string name = AL.tN(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
+					w.yq("propertyname", name);
+					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
+					w.yq("propertytype", AL.tN(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
+				}
+			}
+		}
+
+		public void Ut(IrX row) {
+			IrX output = dcy.qX();
+			if (row.ne()) {
+				output.nv(true);
+				output.nk(row.nc());
+				output.nz(row.nt());
+			}
+			foreach (string name in row.nO()) {
+				output.yc(name, row.nX(name));
+			}
+			output.yc("@affectedrows", "1");
+			dcy.qP();
+		}
+
+		public string c() {
+			return "";
+		}
+	}
+
+	internal class gIt : gIw {
+		protected override void Send(Vzt service) {
+			string url = t.B();
+			string entitySet = table.ToLower();
+			if (!url.EndsWith("/")) {
+				entitySet = url.Substring(url.LastIndexOf('/') + 1);
+				url = url.Substring(0, url.LastIndexOf('/') + 1);
+			}
+			w.yh("url", url);
+			w.yh("entityset", entitySet);
+			service.D("POST");
+		}
+	}
+
+	internal class gIz : gIw {
+		protected override void Send(Vzt service) {
+			w.yh("id", t.B());
+			service.Q("PATCH");
+		}
+	}
+
+	internal class gIO : gIw {
+		protected override void Send(Vzt service) {
+			w.yh("id", t.B());
+			service.W("DELETE");
+			dcy.Ul("@affectedrows", "1");
+			dcy.qP();
+		}
+	}
+
+	/// <summary>LISTTABLES: the Graph tables of the provider (those its procedures and slicers name), each with its href and entity type.</summary>
+	internal class gVW : IW {
+		private static readonly string[][] tables = {
+			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
+			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
+
+		public void R(IKd output) {
+			string root = gIF.V((Nb)output.nn("connection"));
+			foreach (string[] table in tables) {
+				gVd.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
+			}
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Lists the Graph tables.'><output name='TableName' desc='The name of the table.' /></mirorel:info>";
+		}
+	}
+
+	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
+	internal class gVu : Vtz, IW {
+		public new void R(IKd context) {
+			L(context);
+			string table = context.nU("tablename");
+			TableInfo info = ms.Y(context, table, true);
+			entityTypeName = AL.tN(info.GetExtraInfo("entity"), table);
+			odataTableName = table;
+			navigationPropertiesAsViews = false;
+			p(context);
+		}
+	}
+
+	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
+	internal class gVb : IW {
+		public void R(IKd context) {
+			IrX outputs = Outputs(context);
+			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
+		}
+
+		internal static IrX Outputs(IKd context) {
+			IrX outputs = new IrX();
+			AL.OW(context.qa(), outputs, true);
+			if (AL.fM(outputs.nX("scope"))) {
+				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
+			}
+			return outputs;
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Gets the OAuth access token for Graph.'><output name='OAuthAccessToken' desc='The access token.' /></mirorel:info>";
+		}
+	}
+
+	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
+	internal class gVs : IW {
+		public void R(IKd context) {
+			IrX outputs = gVb.Outputs(context);
+			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Gets the OAuth authorization URL for Graph.'><output name='URL' desc='The URL to send the user to.' /></mirorel:info>";
+		}
+	}
+
+	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
+	internal class gVV : IW {
+		public void R(IKd context) {
+			IrX outputs = gVb.Outputs(context);
+			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
+		}
+
+		public string c() {
+			return "<mirorel:info desc='Gets the admin consent for Graph.'></mirorel:info>";
+		}
+	}
+
+	/// <summary>DISMISSEVENTREMINDER: dismisses the reminder of an event.</summary>
+	internal class gIr : gIY {
+		public override void gs() {
+			string eventId = w.nX("EventId");
+			if (AL.fM(eventId)) {
+				throw gVX.K("500", "Column {0} is required", "EventId");
+			}
+			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
+		}
+	}
+
+	/// <summary>FORWARDMAIL: forwards a message to recipients (ToRecipients, ';' between them) with a comment.</summary>
+	internal class gVE : gIY {
+		public override void gs() {
+			string messageId = w.nX("MessageId");
+			if (AL.fM(messageId)) {
+				throw gVX.K("500", "Column {0} is required", "MessageId");
+			}
+			List<object> recipients = new List<object>();
+			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
+				if (!AL.fM(address.Trim())) {
+					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
+				}
+			}
+			Dictionary<string, object> body = new Dictionary<string, object> { { "comment", w.nX("Comment") }, { "toRecipients", recipients } };
+			g = w.nX("url") + O + "messages/" + Uri.EscapeDataString(messageId) + "/forward";
+			M = new JavaScriptSerializer().Serialize(body);
+		}
+	}
+
+	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
+	internal class gIL : gIY {
+		public override void gs() {
+			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			if (owner == null) {
+				throw gVX.K("500", "Column {0} is required", "MessageId");
+			}
+			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
+			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.tN(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
+			g = w.nX("url") + O + owner + "/attachments";
+			M = new JavaScriptSerializer().Serialize(body);
+		}
+	}
+
+	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
+	internal class gIq : gIY {
+		public override void gs() {
+			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			if (owner == null) {
+				throw gVX.K("500", "Column {0} is required", "MessageId");
+			}
+			g = w.nX("url") + O + owner + "/attachments";
+			f = "GET";
+		}
+
+		public override void gJ() {
+			string folder = w.nX("DownloadLocation");
+			if (!AL.fM(folder)) {
+				Dictionary<string, object> answer = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Q);
+				object value;
+				if (answer != null && answer.TryGetValue("value", out value) && value is object[]) {
+					foreach (object item in (object[])value) {
+						Dictionary<string, object> attachment = item as Dictionary<string, object>;
+						object name, bytes;
+						if (attachment != null && attachment.TryGetValue("name", out name) && attachment.TryGetValue("contentBytes", out bytes) && bytes != null) {
+							File.WriteAllBytes(Path.Combine(folder, Path.GetFileName(Convert.ToString(name))), Convert.FromBase64String(Convert.ToString(bytes)));
+						}
+					}
+				}
+			}
+			new Vm(dcy).D(Q, "/json/value");
+		}
+	}
+}

@@ -1,0 +1,62 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using ceo190K;
+using EvdeFen.Sql;
+using Xunit;
+
+namespace Exchange.Tests {
+	/// <summary>
+	/// Schema=MSGraph, behind the licence check on the data connection as the other tests: the
+	/// Graph tables' columns come from the service's $metadata, a SELECT becomes the Graph request
+	/// the query translator builds and the JSON answer becomes rows.
+	/// </summary>
+	public class GraphTests {
+		internal const string Metadata = "<?xml version=\"1.0\" encoding=\"utf-8\"?><edmx:Edmx Version=\"4.0\" xmlns:edmx=\"http://docs.oasis-open.org/odata/ns/edmx\"><edmx:DataServices>" +
+			"<Schema Namespace=\"microsoft.graph\" xmlns=\"http://docs.oasis-open.org/odata/ns/edm\">" +
+			"<ComplexType Name=\"dateTimeTimeZone\"><Property Name=\"dateTime\" Type=\"Edm.String\" /><Property Name=\"timeZone\" Type=\"Edm.String\" /></ComplexType>" +
+			"<EntityType Name=\"event\"><Key><PropertyRef Name=\"id\" /></Key><Property Name=\"id\" Type=\"Edm.String\" Nullable=\"false\" /><Property Name=\"subject\" Type=\"Edm.String\" />" +
+			"<Property Name=\"start\" Type=\"microsoft.graph.dateTimeTimeZone\" /><Property Name=\"isAllDay\" Type=\"Edm.Boolean\" /></EntityType>" +
+			"<EntityContainer Name=\"GraphService\"><EntitySet Name=\"events\" EntityType=\"microsoft.graph.event\" /></EntityContainer></Schema></edmx:DataServices></edmx:Edmx>";
+
+		internal const string Events = "{\"@odata.context\":\"$metadata#events\",\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"isAllDay\":false,\"start\":{\"dateTime\":\"2024-03-01T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
+
+		internal static Connection Open(string url) {
+			Nb data = new Nb();
+			data.SetConnectionProperty("schema", "MSGraph");
+			data.SetConnectionProperty("server", url);
+			data.SetConnectionProperty("authscheme", "NONE");
+			data.SetConnectionProperty("oauthaccesstoken", "TOKEN");
+			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			connection.Open();
+			return connection;
+		}
+
+		internal static List<Dictionary<string, object>> Rows(Connection connection, string sql) {
+			IResultSet result = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection());
+			List<Dictionary<string, object>> rows = new List<Dictionary<string, object>>();
+			ColumnInfo[] columns = result.GetMetadata();
+			while (result.Next()) {
+				Dictionary<string, object> row = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+				for (int i = 0; i < columns.Length; i++) {
+					row[columns[i].GetColumnName()] = result.GetValue(i);
+				}
+				rows.Add(row);
+			}
+			return rows;
+		}
+
+		[Fact]
+		public void ASelectOnEventsSendsTheGraphRequestOfTheTranslatorAndReadsTheJsonRows() {
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata } : new[] { "application/json", Events })) {
+				List<Dictionary<string, object>> rows = Rows(Open(graph.Url), "SELECT id, subject, start_dateTime FROM Events WHERE subject = 'Launch' ORDER BY subject");
+
+				Assert.Equal(new[] { "GET $metadata", "GET me/events?$select=id,subject,start&$filter=subject eq 'Launch'&$orderby=subject" }, graph.Requests);
+				Dictionary<string, object> row = Assert.Single(rows);
+				Assert.Equal("E1", row["id"]);
+				Assert.Equal("Launch", row["subject"]);
+				Assert.Equal("2024-03-01T09:00:00.0000000", row["start_dateTime"]);
+			}
+		}
+	}
+}
