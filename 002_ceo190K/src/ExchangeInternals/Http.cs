@@ -32,7 +32,11 @@ namespace ceo190K {
 		public void xS(string value) { authorization = value; }
 		public void xf(string value) { connectionId = value; }
 		public void xe(string value) { formEncoding = value; }
-		public void xd(string value) { method = value; }
+		/// <summary>The file the response is written to.</summary>
+		public void xd(string path) { localFile = path; }
+		internal string localFile = null;
+		/// <summary>The HTTP method (else POST with a body, GET without).</summary>
+		internal void Method(string value) { method = value; }
 		public void xT(string setting) {
 			int eq = setting.IndexOf('=');
 			if (eq > 0) {
@@ -100,7 +104,7 @@ namespace ceo190K {
 
 		/// <summary>Sends the request with a method and streams the response to the listener.</summary>
 		public void j(string method) {
-			settings.xd(method);
+			settings.Method(method);
 			HttpWebResponse response = Send();
 			using (response) {
 				Take(response);
@@ -130,12 +134,15 @@ namespace ceo190K {
 
 		/// <summary>Sends the request with a method and returns the body as bytes.</summary>
 		internal byte[] Bytes(string method) {
-			settings.xd(method);
+			settings.Method(method);
 			using (HttpWebResponse response = Send()) {
 				Take(response);
 				using (Stream stream = response.GetResponseStream())
 				using (MemoryStream copy = new MemoryStream()) {
 					stream.CopyTo(copy);
+					if (!AL.fM(settings.localFile)) {
+						File.WriteAllBytes(settings.localFile, copy.ToArray());
+					}
 					return copy.ToArray();
 				}
 			}
@@ -378,7 +385,7 @@ namespace ceo190K {
 			return request.y();
 		}
 		public string H(IN request, string method) {
-			request.settings.xd(method);
+			request.settings.Method(method);
 			return last = request.y();
 		}
 		public byte[] T(IN request, string method) {

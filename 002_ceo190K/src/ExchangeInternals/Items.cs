@@ -76,6 +76,13 @@ namespace ceo190K {
 			return count;
 		}
 
+		/// <summary>Copies every attribute of another item (replacing those of the same name).</summary>
+		public void nR(IrX other) {
+			foreach (string name in other.nO()) {
+				yc(name, other.nX(name));
+			}
+		}
+
 		/// <summary>Removes an attribute.</summary>
 		public void nP(string name) {
 			Remove(name);
@@ -169,6 +176,17 @@ namespace ceo190K {
 		}
 		public void Ul(string name, string value) {
 			current.yh(name, value);
+		}
+		/// <summary>A path an operation names, with its environment variables expanded, as a full path.</summary>
+		public string nF(string path) {
+			return System.IO.Path.GetFullPath(Environment.ExpandEnvironmentVariables(path));
+		}
+		/// <summary>Logs a transfer (its title and the length of its content) to the connection's log.</summary>
+		public void Uw(string title, string content) {
+			Nb connection = nn("connection") as Nb;
+			if (connection != null) {
+				connection.Log(title + " (" + (content ?? "").Length + " characters)");
+			}
 		}
 		/// <summary>Sets an indexed value (0 is name#1) of the output item.</summary>
 		public void ct(string name, string value, int index) {

@@ -136,7 +136,7 @@ namespace ceo190K {
 		protected internal string n(IKd context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
 			Ij request = new Ij(context.qa());
 			request.lM(url);
-			request.xd(method);
+			request.Method(method);
 			request.xi(AL.tN(contentType, "application/json"));
 			request.u("application/json");
 			if (!AL.fM(context.nU("cookies"))) {

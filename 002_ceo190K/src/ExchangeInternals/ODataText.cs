@@ -336,3 +336,53 @@ namespace ceo190K {
 		}
 	}
 }
+
+namespace ceo190K {
+	using System;
+	using System.IO;
+	using System.Security.Cryptography;
+
+	/// <summary>
+	/// The HTTP operations' base (GET and POST of Vjm's kind): A runs the operation (ct) and
+	/// publishes the one item it fills; u is the context it runs in.
+	/// </summary>
+	internal abstract class VI {
+		protected internal IKd u;
+
+		protected abstract void ct(IKd context);
+
+		protected internal void A(IKd context) {
+			ct(context);
+			context.qP();
+		}
+	}
+
+	internal static partial class AL {
+		/// <summary>Whether two texts are equal, ignoring case.</summary>
+		public static bool tL(string a, string b) {
+			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>A value percent-encoded as OAuth 1.0 signs it (RFC 3986).</summary>
+		public static string fO(string value) {
+			return Uri.EscapeDataString(value ?? "");
+		}
+
+		/// <summary>The extension of a file path.</summary>
+		public static string MM(string path) {
+			return Path.GetExtension(path ?? "");
+		}
+
+		/// <summary>A text in lower case.</summary>
+		public static string MP(string value) {
+			return (value ?? "").ToLowerInvariant();
+		}
+
+		/// <summary>The MD5 hash of bytes.</summary>
+		public static byte[] QM(byte[] bytes) {
+			using (MD5 md5 = MD5.Create()) {
+				return md5.ComputeHash(bytes);
+			}
+		}
+	}
+}
