@@ -115,6 +115,18 @@ namespace EvdeFen.Sql
             return full + q + (_name ?? "").Replace(q, q + q) + q;
         }
 
+        /// <summary>catalog.schema.name with each part between the given open and close quotes, e.g. [cache].[Events].</summary>
+        public string GetFullName(char open, char close)
+        {
+            string c = close.ToString();
+            string full = "";
+            if (!string.IsNullOrEmpty(_catalog))
+                full = open + _catalog.Replace(c, c + c) + close + ".";
+            if (!string.IsNullOrEmpty(_schema))
+                full += open + _schema.Replace(c, c + c) + close + ".";
+            return full + open + (_name ?? "").Replace(c, c + c) + close;
+        }
+
         public SqlJoin GetJoin()
         {
             return _join;
