@@ -9,5 +9,5 @@ namespace GoogleSheets
    // set.
    String response = authorizationId + "\0" + userName + "\0" + password;
    if(encryptionKey != -1) {
-    response = ByteUtils.W(encryptionKey, response);}
+    response = TextCodec.W(encryptionKey, response);}
    return response;} }}

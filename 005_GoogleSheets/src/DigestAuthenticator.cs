@@ -53,7 +53,7 @@ namespace GoogleSheets
     // Only the first of "auth" or "auth-int" offered is kept; if neither is offered, qop becomes
     // empty.
     if(qop.Length > 0) {
-     String[] options = ByteUtils.h(qop, ",", true);
+     String[] options = TextCodec.h(qop, ",", true);
      qop = "";
      for(int index = 0; index < options.Length; index ++) {
       if(options[index].Equals("auth") || options[index].Equals("auth-int")) {
@@ -77,10 +77,10 @@ namespace GoogleSheets
   public override String ComputeResponse(String userName, String password, String authorizationId) {
    String cnonce = clientNonce;
    if(cnonce.StartsWith("*")) {
-    cnonce = ByteUtils.cu(cnonce, 1); }
+    cnonce = TextCodec.cu(cnonce, 1); }
    // Each call uses and then advances the nonce count, so the first response sends count 1.
    int count = nonceCount ++;
-   byte[] nc = Encode(8, ByteUtils.cY(count, 4));
+   byte[] nc = Encode(8, TextCodec.cY(count, 4));
    int hashAlgorithm = - 1;
    if(algorithm.ToUpper().StartsWith("MD5")) {
     hashAlgorithm = 6;}
@@ -93,7 +93,7 @@ namespace GoogleSheets
    buffer.m(password);
    // For md5-sess the user:realm:password digest is replaced by H(...):nonce:cnonce, with :authzid
    // added when present.
-   if(ByteUtils.cx(algorithm, "md5-sess")) {
+   if(TextCodec.cx(algorithm, "md5-sess")) {
     buffer.W(Digest(hashAlgorithm, buffer.E()));
     buffer.s(separator);
     buffer.m(nonce);
@@ -107,7 +107,7 @@ namespace GoogleSheets
    buffer.s(separator);
    buffer.m(digestUri);
    // Integrity modes add the entity-body hash, fixed here at 32 zeros, to A2.
-   if(ByteUtils.cx(qop, "auth-int") || ByteUtils.cx(qop, "auth-conf")) {
+   if(TextCodec.cx(qop, "auth-int") || TextCodec.cx(qop, "auth-conf")) {
     buffer.s(separator);
     buffer.m(entityBodyHash); }
    byte[] a2 = buffer.E();
@@ -139,11 +139,11 @@ namespace GoogleSheets
     buffer.W(Encode(encryptionKey, buffer.E())); }
    return buffer.j();}
   private static String DecodeText(int algorithmId, String text, String encoding) {
-   byte[] bytes = ByteUtils.cm(text, encoding);
+   byte[] bytes = TextCodec.cm(text, encoding);
    return DecodeToString(algorithmId, bytes, encoding);}
   private static String DecodeToString(int algorithmId, byte[] data, String encoding) {
    data = Decode(algorithmId, data);
-   return ByteUtils.cf(data, encoding);}
+   return TextCodec.cf(data, encoding);}
   private static byte[] Decode(int algorithmId, byte[] data) {
    byte[] result;
    // The shared engine is stateful, so selecting the algorithm, feeding data and reading the
@@ -156,7 +156,7 @@ namespace GoogleSheets
    return result;}
   private static String EncodeToString(int algorithmId, byte[] data, String encoding) {
    data = Encode(algorithmId, data);
-   return ByteUtils.cf(data, encoding);}
+   return TextCodec.cf(data, encoding);}
   private static byte[] Encode(int algorithmId, byte[] data) {
    byte[] result;
    lock(engine) {

@@ -32,7 +32,33 @@ namespace GoogleSheets {
 		private string value;
 		public HeaderEntry(string name, string value) { this.name = name; this.value = value; }
 		public void s(string value) { this.value = value; }
+		public string GetValue() { return value; }
 		public bool d(string name) { return string.Equals(this.name, name, StringComparison.OrdinalIgnoreCase); }
+	}
+
+	/// <summary>Name=value parameters (a digest challenge): h splits them at the separator outside quotes, p gives a value unquoted ("" when absent).</summary>
+	internal static class ParamParser {
+		public static HeaderCollection h(string text, char separator) {
+			HeaderCollection parameters = new HeaderCollection();
+			StringBuilder part = new StringBuilder();
+			bool quoted = false;
+			foreach (char c in (text ?? "") + separator) {
+				if (c == '"') quoted = !quoted;
+				if (c == separator && !quoted) {
+					string item = part.ToString().Trim();
+					part.Length = 0;
+					int eq = item.IndexOf('=');
+					if (eq > 0) parameters.W(new HeaderEntry(item.Substring(0, eq).Trim(), item.Substring(eq + 1).Trim().Trim('"')));
+					continue;
+				}
+				part.Append(c);
+			}
+			return parameters;
+		}
+		public static string p(HeaderCollection parameters, string name) {
+			HeaderEntry entry = HeaderParser.FindHeader(parameters, name);
+			return entry == null ? "" : entry.GetValue();
+		}
 	}
 
 	/// <summary>Changes a column name from a header row into a simple name (letters, digits and '_').</summary>
