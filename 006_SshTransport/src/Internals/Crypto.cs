@@ -234,6 +234,22 @@ namespace SshTransport
 	{
 		public AesEncryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int feedbackSize) : base(key, iv, mode, padding, feedbackSize) { }
 		protected override bool Encrypting { get { return true; } }
+
+		/// <summary>The AES of a WinZip AES entry: f runs its counter mode (a little-endian counter from 1) over a block of data in place.</summary>
+		public AesEncryptor(byte[] key) : this(key, new byte[16], CipherMode.ECB, PaddingMode.None, 128) { }
+
+		private readonly byte[] winZipCounter = new byte[16];
+		private readonly byte[] winZipStream = new byte[16];
+
+		public void f(byte[] data)
+		{
+			for (int i = 0; i < data.Length; i += 16)
+			{
+				for (int k = 0; k < 16 && ++winZipCounter[k] == 0; k++) { }
+				EncryptBlock(winZipCounter, 0, winZipStream, 0);
+				for (int k = 0; k < 16 && i + k < data.Length; k++) data[i + k] ^= winZipStream[k];
+			}
+		}
 	}
 
 	internal sealed class AesDecryptor : AesTransformBase

@@ -165,6 +165,8 @@ namespace SshTransport
 		public CryptoWrapException(Exception inner) : this(inner, 271, GetMessage(inner)) { }
 		public CryptoWrapException(Exception inner, int code, string message) : base(message, inner) { Code = code; }
 
+		public int y() { return Code; }
+
 		/// <summary>Message of an exception, as shown in logs and errors.</summary>
 		public static string T(Exception ex) { return ex == null ? "" : ex.Message; }
 		public static string GetMessage(Exception ex) { return T(ex); }

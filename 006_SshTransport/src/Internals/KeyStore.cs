@@ -815,6 +815,7 @@ namespace SshTransport
 		public static byte[] Ls(SymmetricAlgorithm algorithm) { return algorithm.IV; }
 		public static int LF(HashEngine hash) { return hash.HashSize; }
 		public static void U(HashEngine hash, byte[] key) { hash.D(key); }
+		public static byte[] Lo(HashEngine hash) { return hash.Hash; }
 	}
 
 	/// <summary>bcrypt_hash of OpenSSH's bcrypt KDF (passphrase-protected openssh-key-v1 keys): no package here serves it, so such keys are refused.</summary>
@@ -849,6 +850,9 @@ namespace SshTransport
 		public static byte[] ToBytes(string text) { return text == null ? CryptoConstants.EmptyBytes : Encoding.UTF8.GetBytes(text); }
 		public static bool IsEmpty(string text) { return text == null || text.Trim().Length == 0; }
 		public static bool KP(string text) { return string.IsNullOrEmpty(text); }
+		public static string D(byte[] data) { return GetString(data); }
+		public static string LD(byte[] data, string encoding) { return Encoding.GetEncoding(encoding).GetString(data); }
+		public static byte[] i(byte[] data, int offset, int count) { byte[] part = new byte[count]; Array.Copy(data, offset, part, 0, count); return part; }
 		public static string[] r(string value, string separator, bool trim) { return Split(value, separator, trim); }
 
 		/// <summary>A number in hex, at least bytes*2 digits, upper or lower case.</summary>

@@ -7,8 +7,9 @@ using Org.BouncyCastle.Crypto.Parameters;
 namespace SshTransport
 {
 	/// <summary>
-	/// The HMAC of a cipher suite (CipherSuite.CreateHashEngine): D sets its key, ComputeHash
-	/// computes it, HashSize gives its size in bits.
+	/// An HMAC (of a cipher suite, CipherSuite.CreateHashEngine, or of a WinZip AES entry): D sets
+	/// its key, ComputeHash computes it at once, Initialize/TransformBlock/TransformFinalBlock over
+	/// parts and Hash gives the result; HashSize is its size in bits.
 	/// </summary>
 	internal abstract class HashEngine
 	{
@@ -19,10 +20,18 @@ namespace SshTransport
 		public void D(byte[] key) { hmac.Key = key; }
 		public byte[] ComputeHash(byte[] data) { return hmac.ComputeHash(data); }
 		public int HashSize { get { return hmac.HashSize; } }
+		public void Initialize() { hmac.Initialize(); }
+		public int TransformBlock(byte[] input, int offset, int count, byte[] output, int outputOffset) { return hmac.TransformBlock(input, offset, count, output, outputOffset); }
+		public byte[] TransformFinalBlock(byte[] input, int offset, int count) { return hmac.TransformFinalBlock(input, offset, count); }
+		public byte[] Hash { get { return hmac.Hash; } }
 	}
 
 	internal sealed class Md5Engine : HashEngine { public Md5Engine() : base(new HMACMD5()) { } }
-	internal sealed class Sha1Engine : HashEngine { public Sha1Engine() : base(new HMACSHA1()) { } }
+	internal sealed class Sha1Engine : HashEngine
+	{
+		public Sha1Engine() : base(new HMACSHA1()) { }
+		public Sha1Engine(byte[] key) : base(new HMACSHA1(key)) { }
+	}
 	internal sealed class Sha256Engine : HashEngine { public Sha256Engine() : base(new HMACSHA256()) { } }
 	internal sealed class Sha384Engine : HashEngine { public Sha384Engine() : base(new HMACSHA384()) { } }
 
