@@ -91,3 +91,12 @@ namespace GoogleSheets {
 		}
 	}
 }
+
+namespace GoogleSheets {
+	/// <summary>The base of a set of level constants that a subclass assigns (LevelConstants).</summary>
+	internal abstract class LevelConstantsBase {
+		protected static int c;
+		protected static int d;
+		protected static int u;
+	}
+}
