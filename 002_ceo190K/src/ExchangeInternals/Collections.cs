@@ -51,6 +51,8 @@ namespace ceo190K {
 		public object B(int index) { return this[index]; }
 		/// <summary>The last entry.</summary>
 		public object x() { return Count == 0 ? null : this[Count - 1]; }
+		/// <summary>Sets the entry at a place.</summary>
+		public void I(object value, int index) { this[index] = value; }
 	}
 
 	/// <summary>
@@ -90,6 +92,9 @@ namespace ceo190K {
 		}
 		public object p(string key) {
 			return key == null ? null : entries[key];
+		}
+		public object p(object key) {
+			return p(key as string);
 		}
 		public bool ContainsKey(string key) {
 			return key != null && entries.Contains(key);

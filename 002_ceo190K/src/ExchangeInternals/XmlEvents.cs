@@ -27,7 +27,9 @@ namespace ceo190K {
 		private readonly List<string> open = new List<string>();
 		private readonly Dictionary<string, string> namespaces = new Dictionary<string, string>();
 		private Dictionary<string, string> document = null;
+		private Dictionary<string, List<string>> children = null;
 		private string selected = "";
+		private string selectedPath = "";
 
 		public void L(gV target) { handler = target; }
 		/// <summary>Whether to validate, whether to keep whitespace: the reader does neither.</summary>
@@ -68,8 +70,9 @@ namespace ceo190K {
 		/// <summary>Reads a whole document into its paths and texts (for JQ, D and j).</summary>
 		public void JG(string text) {
 			Dictionary<string, string> texts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+			children = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
 			gV keep = handler;
-			Collector collector = new Collector(texts);
+			Collector collector = new Collector(texts, children);
 			handler = collector;
 			W();
 			pending.Append(text ?? "");
@@ -80,17 +83,35 @@ namespace ceo190K {
 		public bool JQ(string path) { return document != null && document.ContainsKey(path); }
 		public void D(string path) {
 			string text;
+			selectedPath = path == "/" ? "" : path;
 			selected = document != null && document.TryGetValue(path, out text) ? text : "";
 		}
 		public string j() { return selected; }
+		/// <summary>The count, names and texts of the selected element's children.</summary>
+		public int u() {
+			List<string> names;
+			return children != null && children.TryGetValue(selectedPath, out names) ? names.Count : 0;
+		}
+		public string x(int index) { return children[selectedPath][index]; }
+		public string S(int index) {
+			string text;
+			return document.TryGetValue(selectedPath + "/" + x(index), out text) ? text : "";
+		}
 
 		private sealed class Collector : gV {
 			private readonly Dictionary<string, string> texts;
+			private readonly Dictionary<string, List<string>> children;
 			private string path = "";
-			public Collector(Dictionary<string, string> texts) { this.texts = texts; }
+			public Collector(Dictionary<string, string> texts, Dictionary<string, List<string>> children) { this.texts = texts; this.children = children; }
 			public void U(string uri, string prefix, string qualifiedName, bool isEmpty) {
 				int colon = qualifiedName.IndexOf(':');
-				path += "/" + (colon >= 0 ? qualifiedName.Substring(colon + 1) : qualifiedName);
+				string name = colon >= 0 ? qualifiedName.Substring(colon + 1) : qualifiedName;
+				List<string> names;
+				if (!children.TryGetValue(path, out names)) {
+					children[path] = names = new List<string>();
+				}
+				names.Add(name);
+				path += "/" + name;
 				if (!texts.ContainsKey(path)) {
 					texts[path] = "";
 				}

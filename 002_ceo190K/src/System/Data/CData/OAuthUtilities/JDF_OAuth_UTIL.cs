@@ -7,7 +7,7 @@ using System.Security.Cryptography;
 using System.Data;
 using System.Data.CData.OAuthUtilities;
 using System.Data.CData.JSONObject;
-using System.Data.CData.XMLObject;
+using ceo190K;
 
 namespace System.Data.CData.OAuthUtilities {
 #region OAuthUtils

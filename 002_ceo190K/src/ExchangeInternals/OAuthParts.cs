@@ -1,0 +1,171 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+using System.Web.Script.Serialization;
+
+namespace System.Data.CData.JSONObject {
+	/// <summary>
+	/// A JSON document as a tree (the OAuth utilities' JSON object): K reads it, W selects a path
+	/// ("/" the root, "/name" a member), B counts the selected node's members, S names one, Y is
+	/// the selected path, T its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL), m its name and k
+	/// its value; G starts over.
+	/// </summary>
+	internal class t {
+		private object root;
+		private object node;
+		private string path = "";
+
+		public void G() { root = node = null; path = ""; }
+		/// <summary>Whether to keep the text as it is, and a "Name=Value" setting: values are read as text either way.</summary>
+		public void M(bool value) { }
+		public void H(string setting) { }
+		public void K(string text) {
+			root = node = new JavaScriptSerializer().DeserializeObject(text);
+			path = "";
+		}
+		public void W(string xpath) {
+			path = xpath == "/" ? "" : xpath.TrimEnd('/');
+			node = root;
+			foreach (string part in path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries)) {
+				IDictionary<string, object> map = node as IDictionary<string, object>;
+				object child;
+				node = map != null && map.TryGetValue(part, out child) ? child : null;
+			}
+		}
+		public int B() {
+			IDictionary<string, object> map = node as IDictionary<string, object>;
+			return map == null ? 0 : map.Count;
+		}
+		public string Y() { return path; }
+		public string S(int index) {
+			int i = 0;
+			foreach (string key in ((IDictionary<string, object>)node).Keys) {
+				if (i++ == index) return key;
+			}
+			return null;
+		}
+		public string T() {
+			if (node == null) return "NULL";
+			if (node is IDictionary<string, object>) return "OBJECT";
+			if (node is object[]) return "ARRAY";
+			if (node is bool) return "BOOLEAN";
+			if (node is string) return "STRING";
+			return "NUMBER";
+		}
+		public string m() { return path.Substring(path.LastIndexOf('/') + 1); }
+		public string k() {
+			if (node is string) return (string)node;
+			if (node is bool) return (bool)node ? "true" : "false";
+			if (node is IDictionary<string, object> || node is object[]) return new JavaScriptSerializer().Serialize(node);
+			return Convert.ToString(node, CultureInfo.InvariantCulture);
+		}
+	}
+}
+
+namespace ceo190K {
+	/// <summary>An OAuth parameter: its name (W), value (Q, set with E) and whether it goes with the request (u).</summary>
+	internal class gEz {
+		private readonly string name;
+		private string value;
+		private readonly bool request;
+
+		public gEz(string name, string value) : this(name, value, true) { }
+		public gEz(string name, string value, bool request) {
+			this.name = name;
+			this.value = value;
+			this.request = request;
+		}
+		public string W() { return name; }
+		public string Q() { return value; }
+		public void E(string newValue) { value = newValue; }
+		public bool u() { return request; }
+	}
+
+	/// <summary>HMAC: j gives the key of a hash (hashed when longer than a block), K the MAC of data under it.</summary>
+	internal static class gEK {
+		public static byte[] j(HashAlgorithm hash, byte[] key) {
+			return key.Length > 64 ? hash.ComputeHash(key) : key;
+		}
+		public static byte[] K(HashAlgorithm hash, byte[] key, byte[] data) {
+			using (HMAC mac = hash is SHA256 ? (HMAC)new HMACSHA256(key) : new HMACSHA1(key)) {
+				return mac.ComputeHash(data);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Signs text with the RSA key of a certificate (RSA-SHA1): B the text, H the hash (0 SHA-1),
+	/// T the store (a PFX file or a system store name), m its type, r its password, V the subject
+	/// ("*" the first with a private key); j signs, p gives the signature. T() starts over.
+	/// </summary>
+	internal class gzt {
+		private string data = "";
+		private string store = "MY";
+		private string storeType = "USER";
+		private string password = "";
+		private string subject = "*";
+		private byte[] signature;
+
+		public void B(string text) { data = text ?? ""; }
+		public void H(int hash) { }
+		public void T() { data = ""; signature = null; }
+		public void T(string name) { store = AL.tN(name, "MY"); }
+		public void m(string type) { storeType = AL.tN(type, "USER"); }
+		public void r(string secret) { password = secret ?? ""; }
+		public void V(string name) { subject = AL.tN(name, "*"); }
+
+		public void j() {
+			X509Certificate2 certificate = Certificate();
+			if (certificate == null) {
+				throw gEt.E("OAuthException", "The certificate {0} was not found in {1}.", subject, store);
+			}
+			RSA key = certificate.GetRSAPrivateKey();
+			signature = key.SignData(Encoding.UTF8.GetBytes(data), HashAlgorithmName.SHA1, RSASignaturePadding.Pkcs1);
+		}
+
+		public byte[] p() { return signature; }
+
+		private X509Certificate2 Certificate() {
+			if (storeType.StartsWith("PFX", StringComparison.OrdinalIgnoreCase)) {
+				return storeType.Equals("PFXBLOB", StringComparison.OrdinalIgnoreCase)
+					? new X509Certificate2(Convert.FromBase64String(store), password, X509KeyStorageFlags.Exportable)
+					: new X509Certificate2(store, password, X509KeyStorageFlags.Exportable);
+			}
+			X509Store system = new X509Store(store, storeType.Equals("MACHINE", StringComparison.OrdinalIgnoreCase) ? StoreLocation.LocalMachine : StoreLocation.CurrentUser);
+			system.Open(OpenFlags.ReadOnly);
+			try {
+				foreach (X509Certificate2 certificate in system.Certificates) {
+					if (certificate.HasPrivateKey && (subject == "*" || certificate.Subject.IndexOf(subject, StringComparison.OrdinalIgnoreCase) >= 0)) {
+						return certificate;
+					}
+				}
+			} finally {
+				system.Close();
+			}
+			return null;
+		}
+	}
+
+	internal static partial class AL {
+		/// <summary>A one-time value for a request (a GUID without dashes).</summary>
+		public static string K() { return Guid.NewGuid().ToString("N"); }
+
+		/// <summary>Percent-encodes a value (RFC 3986), with upper-case hex when asked.</summary>
+		public static string tO(string value, bool upper) {
+			string encoded = Uri.EscapeDataString(value ?? "");
+			return upper ? encoded : System.Text.RegularExpressions.Regex.Replace(encoded, "%[0-9A-F]{2}", m => m.Value.ToLowerInvariant());
+		}
+
+		/// <summary>A percent-encoded value read back.</summary>
+		public static string fQ(string value) { return Uri.UnescapeDataString(value ?? ""); }
+
+		/// <summary>Text as UTF-8 bytes.</summary>
+		public static byte[] Qv(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
+
+		/// <summary>Text as base64 (of its UTF-8 bytes).</summary>
+		public static string fP(string value) { return Convert.ToBase64String(Qv(value)); }
+	}
+}
