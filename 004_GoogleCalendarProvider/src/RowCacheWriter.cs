@@ -4,6 +4,7 @@ namespace GoogleCalendarProvider {
     using System.Data.Common;
     using System.Data.OleDb;
     using EvdeFen.Sql;
+    using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 
     /// <summary>
     /// Base for the cache writers: subclasses supply the statement and command, WriteRows does the
@@ -290,7 +291,7 @@ namespace GoogleCalendarProvider {
 
                 // A session error message, when present, replaces the generic one that names the
                 // failing row number.
-                if (ConnectionStringUtil.md(Session.r()))
+                if (!ConnectionStringUtil.md(Session.r()))
                     message.Eh(Session.r()).Eh(Environment.NewLine);
                 else
                     message.Eh("Failed to cache row [").Eh(rowCount).Eh("] ").Eh(ConnectionStringUtil.On(ex)).Eh(Environment.NewLine);

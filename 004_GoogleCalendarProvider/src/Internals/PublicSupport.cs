@@ -34,6 +34,7 @@ namespace GoogleCalendarProvider {
 		}
 		public static string D(string format, params object[] args) { return Format(format, args); }
 		public static string H(string format, params object[] args) { return Format(format, args); }
+		public static string B(string format, params object[] args) { return Format(format, args); }
 		public static KeywordException T(string code, string format, object[] args) { return new KeywordException(code, Format(format, args)); }
 	}
 

@@ -47,6 +47,9 @@ namespace GoogleCalendarProvider {
 		}
 
 		public DateTime ToDateTime() { return value.UtcDateTime; }
+
+		/// <summary>Below zero when this time is earlier than the other, zero when equal, above when later.</summary>
+		public int sA(TimeStamp other) { return value.CompareTo(other.value); }
 		public override string ToString() { return sd(""); }
 	}
 }

@@ -43,6 +43,12 @@ namespace GoogleCalendarProvider {
 			}
 		}
 
+		/// <summary>Whether a write may go on (it was not stopped).</summary>
+		public static bool c(WriteProgress progress) { return !progress.Cancelled; }
+
+		/// <summary>Counts rows written.</summary>
+		public static void K(WriteProgress progress, long rows) { progress.Rows += rows; }
+
 		public static jK[] g(string connectionId, string queryId) {
 			lock (queries) {
 				return queries.FindAll(q => (connectionId == null || q.E == connectionId) && (queryId == null || q.o == queryId)).ToArray();

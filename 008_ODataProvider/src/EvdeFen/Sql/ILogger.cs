@@ -10,7 +10,7 @@ namespace EvdeFen.Sql
         /// Logs only length bytes of message, starting at offset.
         /// </summary>
         void Log(int logLevel, string code, byte[] message, int offset, int length);
-        void Log(int logLevel, string code, string format, string[] args);
+        void Log(int logLevel, string code, string format, params string[] args);
         void LogException(int verbosity, string code, Exception ex);
     }
 }
