@@ -330,8 +330,11 @@ namespace ODataProvider
 	{
 	}
 
-	/// <summary>The base of an operation a connection runs (its input is a CommandArguments).</summary>
-	internal abstract class ConnectionCommandBase
+	/// <summary>
+	/// An operation a connection runs (its input is a CommandArguments): an interface, as operations
+	/// also derive from their own bases; each names its run method itself (Execute, Run ...).
+	/// </summary>
+	internal interface ConnectionCommandBase
 	{
 	}
 

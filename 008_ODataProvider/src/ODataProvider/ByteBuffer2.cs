@@ -45,6 +45,21 @@ namespace ODataProvider
 		/// <summary>The content.</summary>
 		public byte[] V() { return this.data.ToArray(); }
 
+		/// <summary>Appends a part of the bytes.</summary>
+		public void V(byte[] bytes, int offset, int count) { this.a(bytes, offset, count); }
+
+		/// <summary>The index of the pattern in the buffer from the start, searched below the length, or -1.</summary>
+		public static int a(byte[] buffer, byte[] pattern, int start, int length)
+		{
+			for (int i = Math.Max(start, 0); i + pattern.Length <= length; i++)
+			{
+				int k = 0;
+				while (k < pattern.Length && buffer[i + k] == pattern[k]) k++;
+				if (k == pattern.Length) return i;
+			}
+			return -1;
+		}
+
 		/// <summary>The content as text.</summary>
 		public string GetText() { return this.encoding.GetString(this.data.ToArray()); }
 

@@ -102,8 +102,14 @@ namespace ODataProvider
 		public virtual void Dispose(bool disposing) { }
 	}
 
+	/// <summary>Decodes bytes to text.</summary>
+	internal interface ITextDecoder
+	{
+		string l(byte[] data);
+	}
+
 	/// <summary>A charset by name.</summary>
-	internal sealed class CharsetSetting
+	internal sealed class CharsetSetting : ITextDecoder
 	{
 		private string name = "UTF-8";
 
@@ -115,5 +121,8 @@ namespace ODataProvider
 
 		/// <summary>The charset's encoding.</summary>
 		public Encoding GetEncoding() { return Encoding.GetEncoding(this.name); }
+
+		/// <summary>The bytes as text in the charset.</summary>
+		public string l(byte[] data) { return this.GetEncoding().GetString(data); }
 	}
 }

@@ -238,6 +238,9 @@ namespace ODataProvider
 	/// <summary>More text helpers of the part.</summary>
 	internal static partial class TextHelper
 	{
+		/// <summary>Whether the text is null or empty.</summary>
+		public static bool a(string text) { return string.IsNullOrEmpty(text); }
+
 		/// <summary>Whether two texts are equal, case ignored.</summary>
 		public static bool e(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
