@@ -859,7 +859,8 @@ namespace SshTransport
 		public static string c(long value, int bytes, bool upper) { return value.ToString((upper ? "X" : "x") + (bytes * 2), CultureInfo.InvariantCulture); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static byte[] FromBase64(string text) { return Convert.FromBase64String(text.Trim()); }
-		public static byte[] FromBase64Text(string text) { return FromBase64(text); }
+		/// <summary>The bytes of Base64 text as they stand (the key decoder decodes them).</summary>
+		public static byte[] FromBase64Text(string text) { return Encoding.ASCII.GetBytes(text.Trim()); }
 		public static string ToHex(byte[] data) { return Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(data).ToUpperInvariant(); }
 		public static string NewId() { return Guid.NewGuid().ToString("N"); }
 		public static byte[] CloneBytes(byte[] data) { return data == null ? null : (byte[])data.Clone(); }
@@ -926,11 +927,11 @@ namespace SshTransport
 
 		public static byte[] DecodeBase64(byte[] data) { return Convert.FromBase64String(Encoding.ASCII.GetString(data)); }
 
-		/// <summary>The body of PEM text, or the text as Base64 when it has no armour.</summary>
+		/// <summary>The body of PEM text (or of an RFC 4716 block), or the text as Base64 when it has no armour.</summary>
 		public static byte[] DecodePem(byte[] data)
 		{
-			Match match = Regex.Match(Encoding.ASCII.GetString(data), @"-----BEGIN [^-]+-----(?:\s*[A-Za-z][A-Za-z0-9-]*:[^\r\n]*)*(?<body>[A-Za-z0-9+/=\s]*)-----END");
-			return match.Success ? Convert.FromBase64String(match.Groups["body"].Value) : DecodeBase64(data);
+			KeyDataReader match = PemPattern.Match(Encoding.ASCII.GetString(data));
+			return match.Success() ? Convert.FromBase64String(match.Group(9)) : DecodeBase64(data);
 		}
 
 		public static string ComputeHash(string name, byte[] data) { return Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(CryptoUtil.V(name).ComputeHash(data)); }
