@@ -58,5 +58,28 @@ namespace Exchange.Tests {
 				Assert.Equal("2024-03-01T09:00:00.0000000", row["start_dateTime"]);
 			}
 		}
-	}
+
+		[Fact]
+		public void InsertUpdateAndDeleteOnEventsSendTheEntityAsJsonToItsGraphUrl() {
+			List<string> bodies = new List<string>();
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }
+				: request.StartsWith("POST") ? new[] { "application/json", "{\"id\":\"E2\",\"subject\":\"Review\"}" } : new[] { "application/json", "" })) {
+				graph.Bodies = bodies;
+				Connection connection = Open(graph.Url);
+				Assert.Equal(1, Exec(connection, "INSERT INTO Events (subject, start_dateTime, start_timeZone) VALUES ('Review', '2024-03-02T10:00:00', 'UTC')"));
+				Assert.Equal(1, Exec(connection, "UPDATE Events SET subject = 'Moved' WHERE id = 'E2'"));
+				Assert.Equal(1, Exec(connection, "DELETE FROM Events WHERE id = 'E2'"));
+
+				Assert.Equal(new[] { "GET $metadata", "POST me/events", "PATCH me/events/E2", "DELETE me/events/E2" }, graph.Requests);
+				Assert.Contains("\"subject\": \"Review\"", bodies[1]);
+				Assert.Contains("\"start\": {", bodies[1]);
+				Assert.Contains("\"timeZone\": \"UTC\"", bodies[1]);
+				Assert.Contains("\"subject\": \"Moved\"", bodies[2]);
+			}
+		}
+
+		private static int Exec(Connection connection, string sql) {
+			return connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection()).GetRowsAffected();
+		}
+}
 }

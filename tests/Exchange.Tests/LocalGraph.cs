@@ -16,6 +16,8 @@ namespace Exchange.Tests {
 		private readonly Func<string, string[]> answer;
 		public readonly string Url;
 		public readonly List<string> Requests = new List<string>();
+		/// <summary>The body of each request, when the test keeps them.</summary>
+		public List<string> Bodies = null;
 
 		public LocalGraph(Func<string, string[]> answer) {
 			this.answer = answer;
@@ -41,6 +43,11 @@ namespace Exchange.Tests {
 				string request = context.Request.HttpMethod + " " + Uri.UnescapeDataString(context.Request.Url.PathAndQuery.Substring("/v1.0/".Length));
 				lock (Requests) {
 					Requests.Add(request);
+					if (Bodies != null) {
+						using (System.IO.StreamReader reader = new System.IO.StreamReader(context.Request.InputStream, Encoding.UTF8)) {
+							Bodies.Add(reader.ReadToEnd());
+						}
+					}
 				}
 				string[] reply = answer(request);
 				byte[] body = Encoding.UTF8.GetBytes(reply[1]);
