@@ -24,7 +24,12 @@ namespace ceo190K {
 			get { return (Nb)connection; }
 		}
 
-		public override DbOption GetDbOption() { return gVj.G.Build(); }
+		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, gVt), else the provider's.</summary>
+		public override DbOption GetDbOption() {
+			Type extension = gVj.G.GetConfigAsObject(DbOptions.ProviderOptionsExtensionClass) as Type;
+			DbOption options = extension == null ? null : ((rt)Activator.CreateInstance(extension)).Options(connection);
+			return options ?? gVj.G.Build();
+		}
 		public override TableInfo[] GetTables(string catalog, string schema, string table) { return connection.GetTables(catalog, schema, table); }
 		public override TableInfo[] GetViews(string catalog, string schema, string view) { return connection.GetViews(catalog, schema, view); }
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
