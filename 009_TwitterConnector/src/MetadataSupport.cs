@@ -564,13 +564,24 @@ namespace Twitter.Connector
         }
 
         public Pq w(string catalog, string schema, string table) { return new Pq(Rc().GetIndexes(catalog, schema, table)); }
-        public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(GetColumns(catalog, schema, table)); }
+        public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
 
         /// <summary>A table's columns, without hidden ones unless asked (options.B).</summary>
         public ColumnInfo[] V(string catalog, string schema, string table, oT options)
         {
-            List<ColumnInfo> columns = new List<ColumnInfo>(GetColumns(catalog, schema, table));
+            List<ColumnInfo> columns = new List<ColumnInfo>(AllColumns(catalog, schema, table));
             if (!options.B) columns.RemoveAll(c => c.GetIsHidden());
+            return columns.ToArray();
+        }
+
+        /// <summary>The columns of a table, or of every table when no table is named.</summary>
+        private ColumnInfo[] AllColumns(string catalog, string schema, string table)
+        {
+            if (!StringHelper.Ry(table))
+                return GetColumns(catalog, schema, table);
+            List<ColumnInfo> columns = new List<ColumnInfo>();
+            foreach (TableInfo t in GetTables(catalog, schema, null))
+                columns.AddRange(GetColumns(catalog, schema, t.GetTableName()));
             return columns.ToArray();
         }
 
