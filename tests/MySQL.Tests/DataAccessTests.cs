@@ -128,6 +128,16 @@ namespace MySQL.Tests
                 Assert.Equal("TABLE", reader["TableType"]);
                 Assert.False(reader.Read());
             }
+            // A LIKE pattern is applied to the table list as a pattern.
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT TableName FROM sys_tables WHERE TableName LIKE @p", "p", table.Substring(0, 6) + "%"), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal(table, reader["TableName"]);
+            }
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT TableName FROM sys_tables WHERE TableName LIKE 'zz%'"), null, CommandBehavior.Default))
+            {
+                Assert.False(reader.Read());
+            }
             using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ColumnName, IsKey FROM sys_tablecolumns WHERE TableName = @t", "t", table), null, CommandBehavior.Default))
             {
                 Assert.True(reader.Read());
