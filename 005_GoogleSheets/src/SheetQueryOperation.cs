@@ -170,7 +170,7 @@ namespace GoogleSheets
 
         public void Consume(ExpressionList<JsonWriter> rows) {}
 
-        public void PrepareRowOutput(IRequestContext context)
+        public void ProcessCellEntry(IRequestContext context)
         {
             JsonWriter row = context.lM();
             if (!ErrorContext.fY(row.Hr("")))
@@ -375,7 +375,7 @@ namespace GoogleSheets
         public void OnIndexedPair(int index, string name, string value) { }
 
 
-        public void OnDataChunk(int kind, long offset, int length, byte[] data)
+        public void OnDataReceived(int kind, long offset, int length, byte[] data)
         {
             if (kind == 1)
             {

@@ -116,6 +116,45 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>
+		/// Sends the request as SendRequestFull does and hands the response body to the listener in
+		/// chunks as it arrives (kind 1), then gives the status line; a status of 400 or more throws
+		/// with the response text.
+		/// </summary>
+		protected internal string SendRequestWithProgress(string action, string body, string token, string url, string version, ICallbackHandler listener) {
+			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
+			request.Method = action;
+			if (!ErrorContext.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
+			if (!ErrorContext.fY(version)) request.Headers["GData-Version"] = version;
+			if (!ErrorContext.fY(body)) {
+				byte[] data = Encoding.UTF8.GetBytes(body);
+				request.ContentType = "application/atom+xml";
+				using (Stream stream = request.GetRequestStream()) stream.Write(data, 0, data.Length);
+			}
+			HttpWebResponse response;
+			try {
+				response = (HttpWebResponse)request.GetResponse();
+			} catch (WebException e) {
+				response = e.Response as HttpWebResponse;
+				if (response == null) throw new ApiException("500", e.Message);
+			}
+			using (response) {
+				StatusCode = (int)response.StatusCode;
+				ResponseText = "HTTP/" + response.ProtocolVersion + " " + StatusCode + " " + response.StatusDescription;
+				using (Stream stream = response.GetResponseStream()) {
+					if (StatusCode >= 400) throw new ApiException(ErrorContext.fP(StatusCode), new StreamReader(stream, Encoding.UTF8).ReadToEnd());
+					byte[] buffer = new byte[8192];
+					long offset = 0;
+					for (int read; (read = stream.Read(buffer, 0, buffer.Length)) > 0; offset += read) {
+						byte[] chunk = new byte[read];
+						Array.Copy(buffer, chunk, read);
+						listener.OnDataReceived(1, offset, read, chunk);
+					}
+				}
+				return ResponseText;
+			}
+		}
+
 		/// <summary>Keeps a result under a title (the operation's log).</summary>
 		protected internal void Publish(string title, object details) { agt.aG(title, details); }
 

@@ -85,6 +85,9 @@ namespace GoogleSheets {
 			Put(name, value);
 		}
 
+		/// <summary>Adds a value to the list of a name.</summary>
+		public void YQ(string name, string value) { YT(name + "#", value); }
+
 		/// <summary>Sets the value at a place of the list of a name, the list growing as far as that place.</summary>
 		public void xb(string name, string value, int index) {
 			int at = PositionOf(name);

@@ -18,6 +18,8 @@ namespace GoogleSheets {
 		protected internal ExpressionList<string> SubRepeatElements = new ExpressionList<string>();
 		protected internal JsonObjectMap ElementMap = new JsonObjectMap();
 		protected internal JsonObjectMap AggregateMap = new JsonObjectMap();
+		/// <summary>The paths whose values are kept delimited (the feed readers map them as the element map).</summary>
+		protected internal JsonObjectMap DelimitedMap = new JsonObjectMap();
 
 		protected OutputWriter() { }
 
