@@ -19,7 +19,8 @@ namespace Exchange.Tests {
 			"<Property Name=\"start\" Type=\"microsoft.graph.dateTimeTimeZone\" /><Property Name=\"isAllDay\" Type=\"Edm.Boolean\" /></EntityType>" +
 			"<EntityContainer Name=\"GraphService\"><EntitySet Name=\"events\" EntityType=\"microsoft.graph.event\" /></EntityContainer></Schema></edmx:DataServices></edmx:Edmx>";
 
-		internal const string Events = "{\"@odata.context\":\"$metadata#events\",\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"isAllDay\":false,\"start\":{\"dateTime\":\"2024-03-01T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
+		internal const string Events = "{\"@odata.context\":\"$metadata#events\",\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"isAllDay\":false,\"start\":{\"dateTime\":\"2024-03-01T09:00:00.0000000\",\"timeZone\":\"UTC\"}}],\"@odata.nextLink\":\"{0}me/events?$skiptoken=2\"}";
+		internal const string NextEvents = "{\"value\":[{\"id\":\"E2\",\"subject\":\"Launch\",\"start\":{\"dateTime\":\"2024-03-08T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
 
 		internal static Connection Open(string url) {
 			Nb data = new Nb();
@@ -47,15 +48,19 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
-		public void ASelectOnEventsSendsTheGraphRequestOfTheTranslatorAndReadsTheJsonRows() {
-			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata } : new[] { "application/json", Events })) {
+		public void ASelectOnEventsSendsTheGraphRequestOfTheTranslatorAndReadsTheJsonRowsOfEachPage() {
+			string root = null;
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }
+				: new[] { "application/json", request.Contains("skiptoken") ? NextEvents : Events.Replace("{0}", root) })) {
+				root = graph.Url;
 				List<Dictionary<string, object>> rows = Rows(Open(graph.Url), "SELECT id, subject, start_dateTime FROM Events WHERE subject = 'Launch' ORDER BY subject");
 
-				Assert.Equal(new[] { "GET $metadata", "GET me/events?$select=id,subject,start&$filter=subject eq 'Launch'&$orderby=subject" }, graph.Requests);
-				Dictionary<string, object> row = Assert.Single(rows);
-				Assert.Equal("E1", row["id"]);
-				Assert.Equal("Launch", row["subject"]);
-				Assert.Equal("2024-03-01T09:00:00.0000000", row["start_dateTime"]);
+				Assert.Equal(new[] { "GET $metadata", "GET me/events?$select=id,subject,start&$filter=subject eq 'Launch'&$orderby=subject", "GET me/events?$skiptoken=2" }, graph.Requests);
+				Assert.Equal(2, rows.Count);
+				Assert.Equal("E1", rows[0]["id"]);
+				Assert.Equal("Launch", rows[0]["subject"]);
+				Assert.Equal("2024-03-01T09:00:00.0000000", rows[0]["start_dateTime"]);
+				Assert.Equal("E2", rows[1]["id"]);
 			}
 		}
 

@@ -116,6 +116,16 @@ namespace ceo190K {
 				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
 			}
 			IrX[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
+			if (Graph && parser.GetSelect() != null) {
+				// A page that names the next one (rows@next) is followed by a run for that page.
+				List<IrX> all = new List<IrX>(rows);
+				for (string next = Next(rows); !AL.fM(next); next = Next(rows)) {
+					values.yc("rows@next", next);
+					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
+					all.AddRange(rows);
+				}
+				rows = all.ToArray();
+			}
 			if (parser.GetSelect() != null) {
 				return new ItemResultSet(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)), rows, -1, Data.awu);
 			}
@@ -124,6 +134,11 @@ namespace ceo190K {
 				affected = Math.Max(affected, AL.tm(row.nX("@affectedrows"), 0));
 			}
 			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+		}
+
+		/// <summary>The token of the page after the given rows (their last row's rows@next), or null.</summary>
+		private static string Next(IrX[] rows) {
+			return rows.Length == 0 ? null : rows[rows.Length - 1].nX("rows@next");
 		}
 
 		/// <summary>The key a procedure's name is registered under (the key that ends in ".NAME"; of the schema's operations first).</summary>
