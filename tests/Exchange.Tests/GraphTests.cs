@@ -86,5 +86,14 @@ namespace Exchange.Tests {
 		private static int Exec(Connection connection, string sql) {
 			return connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection()).GetRowsAffected();
 		}
+
+		[Fact]
+		public void TheMessageOfAGraphErrorIsTheErrorOfTheQuery() {
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }
+				: new[] { "application/json", "{\"error\":{\"code\":\"BadRequest\",\"message\":\"Invalid filter clause\"}}", "400" })) {
+				Exception error = Assert.ThrowsAny<Exception>(() => Rows(Open(graph.Url), "SELECT id FROM Events WHERE subject = 'Launch'"));
+				Assert.Contains("BadRequest: Invalid filter clause", error.Message);
+			}
+		}
 }
 }

@@ -8,7 +8,7 @@ using System.Threading;
 namespace Exchange.Tests {
 	/// <summary>
 	/// A local Graph endpoint on 127.0.0.1 for the tests: it keeps each request line (method and
-	/// URL below the root) and answers with the content type and body the test gives for it.
+	/// URL below the root) and answers with the content type, body and (when given) status the test gives for it.
 	/// </summary>
 	internal sealed class LocalGraph : IDisposable {
 		private readonly HttpListener listener = new HttpListener();
@@ -52,6 +52,9 @@ namespace Exchange.Tests {
 				string[] reply = answer(request);
 				byte[] body = Encoding.UTF8.GetBytes(reply[1]);
 				context.Response.ContentType = reply[0];
+				if (reply.Length > 2) {
+					context.Response.StatusCode = int.Parse(reply[2]);
+				}
 				context.Response.ContentLength64 = body.Length;
 				context.Response.OutputStream.Write(body, 0, body.Length);
 				context.Response.Close();

@@ -159,8 +159,22 @@ namespace ceo190K {
 					throw new Ab(ex);
 				}
 				string text = Read(response);
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : text });
+				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
 			}
+		}
+
+		/// <summary>The message an error body carries at the request's message paths (messagepath#, with codepath#), else the body.</summary>
+		private string Error(string text) {
+			IrX s = settings.settings;
+			if (s.ns("messagepath") == 0) {
+				return text;
+			}
+			List<string> messages = new List<string>();
+			List<string> codes = new List<string>();
+			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.nX("messagepath#" + i));
+			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.nX("codepath#" + i));
+			string message = gL.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.Qb(messages.ToArray()), AL.Qb(codes.ToArray()), null);
+			return AL.fM(message) ? text : message;
 		}
 
 		/// <summary>Keeps the status, headers and cookies of a response.</summary>
