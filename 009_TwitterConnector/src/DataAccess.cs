@@ -99,6 +99,14 @@ namespace Twitter.Connector
                     rows.AddRange(call.GetRows());
                 }
             }
+            if (method != null && method != "GET")
+            {
+                // The last INSERT, UPDATE or DELETE and the rows it gave back: sys_identity lists them.
+                IResultSink<ExecutionContext2> written = new IResultSink<ExecutionContext2>();
+                foreach (ExecutionContext2 row in rows)
+                    written.Add(row);
+                connection.SetLastWrite(new wP(query.GetStatement().GetTable(), written, sqlQuery.GetBatchId(), query));
+            }
             return new RowResultSet(columns, rows);
         }
 
