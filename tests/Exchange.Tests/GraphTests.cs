@@ -16,10 +16,11 @@ namespace Exchange.Tests {
 			"<Schema Namespace=\"microsoft.graph\" xmlns=\"http://docs.oasis-open.org/odata/ns/edm\">" +
 			"<ComplexType Name=\"dateTimeTimeZone\"><Property Name=\"dateTime\" Type=\"Edm.String\" /><Property Name=\"timeZone\" Type=\"Edm.String\" /></ComplexType>" +
 			"<EntityType Name=\"event\"><Key><PropertyRef Name=\"id\" /></Key><Property Name=\"id\" Type=\"Edm.String\" Nullable=\"false\" /><Property Name=\"subject\" Type=\"Edm.String\" />" +
-			"<Property Name=\"start\" Type=\"microsoft.graph.dateTimeTimeZone\" /><Property Name=\"isAllDay\" Type=\"Edm.Boolean\" /></EntityType>" +
+			"<Property Name=\"start\" Type=\"microsoft.graph.dateTimeTimeZone\" /><Property Name=\"isAllDay\" Type=\"Edm.Boolean\" /><Property Name=\"categories\" Type=\"Collection(Edm.String)\" /><Property Name=\"attendees\" Type=\"Collection(microsoft.graph.attendee)\" /></EntityType>" +
+			"<ComplexType Name=\"attendee\"><Property Name=\"type\" Type=\"Edm.String\" /></ComplexType>" +
 			"<EntityContainer Name=\"GraphService\"><EntitySet Name=\"events\" EntityType=\"microsoft.graph.event\" /></EntityContainer></Schema></edmx:DataServices></edmx:Edmx>";
 
-		internal const string Events = "{\"@odata.context\":\"$metadata#events\",\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"isAllDay\":false,\"start\":{\"dateTime\":\"2024-03-01T09:00:00.0000000\",\"timeZone\":\"UTC\"}}],\"@odata.nextLink\":\"{0}me/events?$skiptoken=2\"}";
+		internal const string Events = "{\"@odata.context\":\"$metadata#events\",\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"isAllDay\":false,\"categories\":[\"Red\",\"Blue\"],\"attendees\":[{\"type\":\"required\",\"emailAddress\":{\"address\":\"ann@example.test\"}}],\"start\":{\"dateTime\":\"2024-03-01T09:00:00.0000000\",\"timeZone\":\"UTC\"}}],\"@odata.nextLink\":\"{0}me/events?$skiptoken=2\"}";
 		internal const string NextEvents = "{\"value\":[{\"id\":\"E2\",\"subject\":\"Launch\",\"start\":{\"dateTime\":\"2024-03-08T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
 
 		internal static Connection Open(string url) {
@@ -53,13 +54,15 @@ namespace Exchange.Tests {
 			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }
 				: new[] { "application/json", request.Contains("skiptoken") ? NextEvents : Events.Replace("{0}", root) })) {
 				root = graph.Url;
-				List<Dictionary<string, object>> rows = Rows(Open(graph.Url), "SELECT id, subject, start_dateTime FROM Events WHERE subject = 'Launch' ORDER BY subject");
+				List<Dictionary<string, object>> rows = Rows(Open(graph.Url), "SELECT id, subject, start_dateTime, categories, attendees FROM Events WHERE subject = 'Launch' ORDER BY subject");
 
-				Assert.Equal(new[] { "GET $metadata", "GET me/events?$select=id,subject,start&$filter=subject eq 'Launch'&$orderby=subject", "GET me/events?$skiptoken=2" }, graph.Requests);
+				Assert.Equal(new[] { "GET $metadata", "GET me/events?$select=id,subject,start,categories,attendees&$filter=subject eq 'Launch'&$orderby=subject", "GET me/events?$skiptoken=2" }, graph.Requests);
 				Assert.Equal(2, rows.Count);
 				Assert.Equal("E1", rows[0]["id"]);
 				Assert.Equal("Launch", rows[0]["subject"]);
 				Assert.Equal("2024-03-01T09:00:00.0000000", rows[0]["start_dateTime"]);
+				Assert.Equal("[\"Red\",\"Blue\"]", rows[0]["categories"]);
+				Assert.Equal("[{\"type\":\"required\",\"emailAddress\":{\"address\":\"ann@example.test\"}}]", rows[0]["attendees"]);
 				Assert.Equal("E2", rows[1]["id"]);
 			}
 		}

@@ -168,9 +168,11 @@ namespace ceo190K {
 
 		public virtual void g(string name) {
 			if (captureDepth >= 0) {
-				Capture(name, true);
-				if (captureDepth < 0) {
-					Value(capturePath, capture.ToString());
+				if (name == "}" || name == "]") {
+					Capture(name, true);
+					if (captureDepth < 0) {
+						Value(capturePath, capture.ToString());
+					}
 				}
 				return;
 			}
