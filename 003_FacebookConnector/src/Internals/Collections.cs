@@ -154,6 +154,10 @@ namespace FacebookConnector
 		{
 		}
 
+		public TokenRequest(int capacity) : base(capacity, StringComparer.OrdinalIgnoreCase)
+		{
+		}
+
 		/// <summary>The pairs as a map.</summary>
 		public static implicit operator System.Collections.Hashtable(TokenRequest request)
 		{
@@ -260,6 +264,12 @@ namespace FacebookConnector
 		public void Clear()
 		{
 			text.Length = 0;
+		}
+
+		/// <summary>Cuts the text back to a length.</summary>
+		public void C(int length)
+		{
+			text.Length = length;
 		}
 
 		public override string ToString()

@@ -24,6 +24,12 @@ namespace FacebookConnector
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 
+		/// <summary>A number as text.</summary>
+		public static string vO(int value)
+		{
+			return value.ToString(CultureInfo.InvariantCulture);
+		}
+
 		/// <summary>Null or empty.</summary>
 		public static bool vN(string value)
 		{

@@ -48,6 +48,12 @@ namespace FacebookConnector
 			get { return items.Count; }
 		}
 
+		/// <summary>The number of keys.</summary>
+		public int C()
+		{
+			return items.Count;
+		}
+
 		public TValue this[TKey key]
 		{
 			get { return H(key); }
