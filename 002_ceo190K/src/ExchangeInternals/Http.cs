@@ -277,6 +277,12 @@ namespace ceo190K {
 					request.Headers[name] = value;
 				}
 			}
+			// Custom headers of the input (header:name#, header:value#).
+			for (int i = 1; i <= settings.settings.ns("header:name"); i++) {
+				if (!AL.fM(settings.settings.nX("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.nX("header:name#" + i))) {
+					request.Headers[settings.settings.nX("header:name#" + i)] = settings.settings.nX("header:value#" + i);
+				}
+			}
 			if (!AL.fM(settings.connectionId)) {
 				request.Headers["X-ConnectionId"] = settings.connectionId;
 			}

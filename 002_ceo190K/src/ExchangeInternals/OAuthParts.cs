@@ -110,6 +110,7 @@ namespace ceo190K {
 		private byte[] signature;
 
 		public void B(string text) { data = text ?? ""; }
+		/// <summary>The hash of the signature: 0, SHA-1, the one RSA-SHA1 signs with.</summary>
 		public void H(int hash) { }
 		public void T() { data = ""; signature = null; }
 		public void T(string name) { store = AL.tN(name, "MY"); }

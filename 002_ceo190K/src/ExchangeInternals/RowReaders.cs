@@ -291,6 +291,7 @@ namespace ceo190K {
 		public void j(IOj collections) { ch(collections); }
 		/// <summary>Whether "}" ends are reported to g.</summary>
 		public void C(bool value) { aja = value; }
+		/// <summary>A reading option of the stream reader (multiple documents in one text) that a single response does not need.</summary>
 		public void m(bool value) { }
 		/// <summary>The map and the repeat paths; the nested repeat paths, when set, are the rows.</summary>
 		public void Q(IOj columns, INb<string> repeatPaths, bool replace) {

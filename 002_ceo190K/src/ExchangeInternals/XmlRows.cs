@@ -168,6 +168,7 @@ namespace ceo190K {
 		public void W(string charset) { }
 		/// <summary>Whether the values outside the rows go to the rows.</summary>
 		public void A(bool value) { C(value); }
+		/// <summary>Reading options of the stream reader (validation, whitespace) that the event reader does not need.</summary>
 		public void K(bool value) { }
 		public void I(bool value) { }
 		public void Z(VA target) { Owner(target); }
