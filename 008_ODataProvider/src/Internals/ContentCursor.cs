@@ -23,6 +23,24 @@ namespace ODataProvider
 		private Node root;
 		private Node current;
 		private string path = "/";
+		private readonly JsonTokenReader events;
+		private readonly StringBuilder pending = new StringBuilder();
+
+		public ContentCursor() { }
+
+		/// <summary>A cursor that reports the document it is given (D, then k) as element events to the handler, as JsonTokenReader does.</summary>
+		public ContentCursor(IEventHandler handler) { this.events = new JsonTokenReader(handler); }
+
+		/// <summary>Takes the next part of the document.</summary>
+		public void D(string data) { this.pending.Append(data); }
+
+		/// <summary>Hands the part taken to the reader, which reports the document's elements once it is complete.</summary>
+		public void k()
+		{
+			string text = this.pending.ToString();
+			this.pending.Length = 0;
+			if (text.Length > 0) this.events.Parse(text.ToCharArray(), 0, text.Length);
+		}
 
 		/// <summary>Reads the document.</summary>
 		public void n(string text)
@@ -189,5 +207,35 @@ namespace ODataProvider
 		{
 			while (position < text.Length && char.IsWhiteSpace(text[position])) position++;
 		}
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>The states of the elements open while a document is read: l pushes, V reads the top, a pops, Y counts.</summary>
+	internal sealed class ElementStack
+	{
+		private readonly System.Collections.Generic.List<object> items = new System.Collections.Generic.List<object>();
+
+		public void l(object state) { this.items.Add(state); }
+		public object V() { return this.items[this.items.Count - 1]; }
+		public object a()
+		{
+			object top = this.V();
+			this.items.RemoveAt(this.items.Count - 1);
+			return top;
+		}
+		public int Y() { return this.items.Count; }
+	}
+
+	/// <summary>Takes each entry a SharePoint REST reply holds (SoapResponseParser).</summary>
+	internal interface IParseListener
+	{
+		void tH(ParsedEntry entry);
+	}
+
+	/// <summary>A handler of a parser's XML or JSON element events (no caller calls a member through it).</summary>
+	internal interface IXmlHandler
+	{
 	}
 }

@@ -117,14 +117,27 @@ namespace ODataProvider
 			return names;
 		}
 
-		/// <summary>Internal settings of the connection ("name=value", the internalconfig# inputs).</summary>
+		private readonly ValueList<string> addedSettings = new ValueList<string>();
+
+		/// <summary>Internal settings of the connection ("name=value": the internalconfig# inputs and those added).</summary>
 		public ValueList<string> c()
 		{
 			int count = this.item.DM("internalconfig#");
-			if (count == 0) return null;
+			if (count == 0 && this.addedSettings.Count == 0) return null;
 			ValueList<string> settings = new ValueList<string>();
 			for (int i = 0; i < count; i++) settings.Add(this.item.AC("internalconfig#", i));
+			settings.AddRange(this.addedSettings);
 			return settings;
+		}
+
+		/// <summary>Adds an internal setting of the connection ("name=value").</summary>
+		public void lQ(string setting) { this.addedSettings.Add(setting); }
+
+		/// <summary>Adds cookies sent with the request.</summary>
+		public void K(string[] names, string[] values)
+		{
+			if (this.cookieInputs == null) this.cookieInputs = new StringDictionary<string, string>();
+			for (int i = 0; i < names.Length; i++) this.cookieInputs[names[i]] = values[i];
 		}
 
 		public string eM() { return Get("proxy_auto"); }
@@ -785,6 +798,26 @@ namespace ODataProvider
 			return value;
 		}
 
+		/// <summary>The text with its XML character references decoded (&amp;lt; &amp;gt; &amp;amp; &amp;quot; &amp;apos;, and numeric ones when asked).</summary>
+		public static string sL(string text, bool numeric)
+		{
+			if (text == null || text.IndexOf('&') < 0) return text;
+			string decoded = System.Text.RegularExpressions.Regex.Replace(text, "&(lt|gt|quot|apos|#[0-9]+|#x[0-9a-fA-F]+);", m =>
+			{
+				string name = m.Groups[1].Value;
+				switch (name)
+				{
+					case "lt": return "<";
+					case "gt": return ">";
+					case "quot": return "\"";
+					case "apos": return "'";
+				}
+				if (!numeric) return m.Value;
+				return ((char)(name.StartsWith("#x") ? Convert.ToInt32(name.Substring(2), 16) : int.Parse(name.Substring(1)))).ToString();
+			});
+			return decoded.Replace("&amp;", "&");
+		}
+
 		/// <summary>Header lines without the blank lines at their end.</summary>
 		public static string bN(string text) { return text == null ? "" : text.TrimEnd('\r', '\n'); }
 
@@ -856,6 +889,26 @@ namespace ODataProvider
 		/// <summary>Sets the item at the index.</summary>
 		public static void i<T>(this ItemCollection<T> list, T value, int index) { list[index] = value; }
 
+		/// <summary>The UTF-8 text the buffer holds, the buffer emptied but for the bytes of a character not yet complete.</summary>
+		public static string W(this ByteBuffer buffer)
+		{
+			byte[] bytes = buffer.h();
+			int cut = bytes.Length, back = 0;
+			while (back < 3 && cut - back - 1 >= 0 && (bytes[cut - back - 1] & 0xC0) == 0x80) back++;
+			if (cut - back - 1 >= 0)
+			{
+				byte lead = bytes[cut - back - 1];
+				int need = lead >= 0xF0 ? 3 : lead >= 0xE0 ? 2 : lead >= 0xC0 ? 1 : 0;
+				if (need > back) cut = cut - back - 1;
+			}
+			string text = Encoding.UTF8.GetString(bytes, 0, cut);
+			buffer.X();
+			byte[] rest = new byte[bytes.Length - cut];
+			Array.Copy(bytes, cut, rest, 0, rest.Length);
+			buffer.a(rest);
+			return text;
+		}
+
 		/// <summary>The index of the character at or after the start in the buffer's text, or -1.</summary>
 		public static int kk(this ByteBuffer buffer, char c, int start) { return buffer.l().IndexOf(c, start); }
 
@@ -925,5 +978,31 @@ namespace ODataProvider
 		public void OnLogLine(string line) { }
 		public void OnResponseStored(byte[] data, string text, string contentType, string extra, bool[] accept) { }
 		public void OnAuthentication(int level, string message, string kind) { }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>Cookies given as "name=value; name=value" text: their names (c) and values (m).</summary>
+	internal sealed class CookieSet
+	{
+		private readonly List<string> names = new List<string>();
+		private readonly List<string> values = new List<string>();
+
+		public static CookieSet a(string text)
+		{
+			CookieSet cookies = new CookieSet();
+			foreach (string pair in (text ?? "").Split(';'))
+			{
+				int equals = pair.IndexOf('=');
+				if (equals <= 0) continue;
+				cookies.names.Add(pair.Substring(0, equals).Trim());
+				cookies.values.Add(pair.Substring(equals + 1).Trim());
+			}
+			return cookies;
+		}
+
+		public string[] c() { return this.names.ToArray(); }
+		public string[] m() { return this.values.ToArray(); }
 	}
 }

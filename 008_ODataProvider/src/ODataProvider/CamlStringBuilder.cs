@@ -17,6 +17,9 @@ namespace ODataProvider
 		/// <summary>Cuts the text to the length.</summary>
 		public void V(int length) { this.text.SetLength(length); }
 
+		/// <summary>Cuts the text to the length.</summary>
+		public void a(int length) { this.text.SetLength(length); }
+
 		/// <summary>Appends text.</summary>
 		public CamlStringBuilder vQ(string value)
 		{

@@ -76,6 +76,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
   /// Called once per parsed entry. Each entry becomes exactly one output row, finished by Qy after
   /// all properties are copied.
   /// </summary>
+  void IParseListener.tH(ParsedEntry entry) { ProcessRecord(entry); }
   public void ProcessRecord(ParsedEntry entry) {
     for (int i=0;i<entry.propertyNames.F();i++) {
       string key;

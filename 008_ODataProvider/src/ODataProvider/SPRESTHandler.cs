@@ -346,11 +346,11 @@ namespace ODataProvider
 			{
 				parser = owner;
 			}
-			public void OnText(string text)
+			public void AppendText(string text)
 			{
 				parser.textBuffer.vQ(text);
 			}
-			public void OnEndElement(string name)
+			public void EndElement(string name)
 			{
 				try
 				{
@@ -371,19 +371,19 @@ namespace ODataProvider
 				// between elements.
 				parser.textBuffer.a(0);
 			}
-			public void OnStartElement(int state, string name)
+			public void OnWarning(int state, string name)
 			{
 
 			}
-			public void OnComment(string text)
+			public void OnDoctype(string text)
 			{
 
 			}
-			public void OnProcessingInstruction(string text)
+			public void OnEntity(string text)
 			{
 
 			}
-			public void OnStartDocument(string name)
+			public void OnStartElement(string name)
 			{
 				try
 				{

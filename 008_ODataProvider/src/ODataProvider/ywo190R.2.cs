@@ -194,6 +194,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 		/// type name and the output type are held in locals and used only after the loop has seen
 		/// every property.
 		/// </summary>
+		void IParseListener.tH(ParsedEntry entry) { WriteFields(entry); }
 		public void WriteFields(ParsedEntry entry) {
 			string termStoreId = null;
 			string termSetId = null;
@@ -345,6 +346,7 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 		/// Handles one role assignment entry. Only the principal id and the two nested entries are
 		/// used, and every other property is ignored.
 		/// </summary>
+		void IParseListener.tH(ParsedEntry entry) { WriteRoleAssignments(entry); }
 		public void WriteRoleAssignments(ParsedEntry entry) {
 			int index;
 			for(index = 0; index < entry.propertyNames.F(); index++) {
