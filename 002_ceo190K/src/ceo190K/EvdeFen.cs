@@ -157,7 +157,7 @@ namespace ceo190K
 				{
 					while (itE.MoveNext())
 					{
-						INE ine = itE.get_Current();
+						INE ine = itE.Current;
 						if (((Idt)ine).Fy(value))
 						{
 							return true;
@@ -182,7 +182,7 @@ namespace ceo190K
 				{
 					while (itE.MoveNext())
 					{
-						if (this.Fy(itE.get_Current()))
+						if (this.Fy(itE.Current))
 						{
 							return true;
 						}
@@ -211,7 +211,7 @@ namespace ceo190K
 				{
 					while (itE.MoveNext())
 					{
-						Idr item = itE.get_Current();
+						Idr item = itE.Current;
 						// Items are matched by reference, and the replacement is inserted at the
 						// index where the old item stood; a null old item appends instead.
 						if ((object)item == oldItem)
@@ -232,7 +232,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					if (!((Idj)itE.get_Current()).Fb())
+					if (!((Idj)itE.Current).Fb())
 					{
 						return false;
 					}
@@ -291,7 +291,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.get_Current();
+					INE ine = (INE)itE.Current;
 					((Idj)ine).Fq(context);
 				}
 			}
@@ -305,7 +305,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.get_Current();
+					INE ine = (INE)itE.Current;
 					Idr idr = ((Idj)ine).Fn(context);
 					inm.FR(idr);
 				}
@@ -326,7 +326,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.get_Current();
+					INE ine = (INE)itE.Current;
 					inm.FR(((Idj)ine).Fl(context));
 				}
 			}
@@ -347,7 +347,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					if (!itE.get_Current().Fc())
+					if (!itE.Current.Fc())
 					{
 						return false;
 					}
@@ -422,7 +422,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					inb.Add((INE)itE.get_Current());
+					inb.Add((INE)itE.Current);
 				}
 			}
 			return inb;
@@ -488,7 +488,7 @@ namespace ceo190K
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = itE.get_Current();
+					INE ine = itE.Current;
 					foreach (Idj item in ine.FJ())
 					{
 						inb.Add(item);
@@ -637,7 +637,7 @@ namespace ceo190K
 				{
 					while (itE.MoveNext())
 					{
-						Idr idr = itE.get_Current();
+						Idr idr = itE.Current;
 						Idr idr2 = idr;
 						if (idr is ICA)
 						{

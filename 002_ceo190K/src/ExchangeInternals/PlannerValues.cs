@@ -1,0 +1,154 @@
+using System;
+using System.Collections.Generic;
+using EvdeFen.Sql;
+
+namespace ceo190K {
+	/// <summary>A value of the query planner: whether it is null (Fc) and how it compares with another (Fi).</summary>
+	internal interface Idr {
+		bool Fc();
+		int Fi(Idr other);
+	}
+
+	/// <summary>A planner element that gives its column (td) and the expressions it holds (FJ).</summary>
+	internal interface INE : Idr {
+		ColumnInfo td(int ordinal, int index);
+		Idj[] FJ();
+	}
+
+	/// <summary>
+	/// A planner expression: whether it can be evaluated (Fb), prepared in a context (Fq), copied
+	/// (Fn) or reduced (Fl) in one, whether its owner is a where (Fw), a distinct (Fd) or expands
+	/// (FM) part, and its name (FU).
+	/// </summary>
+	internal interface Idj {
+		bool Fb();
+		void Fq(INL context);
+		Idr Fn(INs context);
+		Idr Fl(INs context);
+		bool Fw();
+		bool Fd();
+		bool FM();
+		string FU();
+	}
+
+	/// <summary>Whether an element stands for a value.</summary>
+	internal interface Idt {
+		bool Fy(object value);
+	}
+
+	/// <summary>A list of values: FR adds, FP reads one, bc counts.</summary>
+	internal interface INm : Idr {
+		void FR(Idr item);
+		Idr FP(int index);
+		int bc();
+	}
+
+	/// <summary>A row of values.</summary>
+	internal interface INH : IEnumerable<Idr> {
+	}
+
+	/// <summary>The rows of a result: hn lists them, hy selects one, hd drops the selected.</summary>
+	internal interface IPq {
+		IEnumerable<INH> hn();
+		IPq hy(INH row);
+		void hd();
+	}
+
+	/// <summary>A value that expands into rows: hk of them, hw gives the one of a row, hz says that row is dropped.</summary>
+	internal interface ICA {
+		int hk();
+		Idr hw(int row);
+		bool hz();
+	}
+
+	/// <summary>An element that makes its list expand.</summary>
+	internal interface IHH {
+	}
+
+	/// <summary>The context a planner expression is copied or reduced in.</summary>
+	internal interface INs {
+	}
+
+	/// <summary>The context a planner expression is prepared in.</summary>
+	internal interface INL {
+	}
+
+	/// <summary>
+	/// A constant of the planner: its value (Fe) and text; it is null when its value is; two
+	/// constants compare by value. Y is the unknown (null) constant.
+	/// </summary>
+	internal class INd : Idr {
+		private readonly object value;
+		private readonly string text;
+
+		public INd(object value, string text) {
+			this.value = value;
+			this.text = text;
+		}
+
+		public static readonly INd Y = new INd(null, "NULL");
+
+		public object Fe() { return value; }
+
+		public virtual Idr bF() { return new INd(value, text); }
+
+		public bool Fc() { return value == null; }
+
+		public int Fi(Idr other) {
+			INd constant = other as INd;
+			if (constant == null) {
+				return other == null ? int.MaxValue : GetHashCode() - other.GetHashCode();
+			}
+			if (value == null || constant.value == null) {
+				return (value == null ? 0 : 1) - (constant.value == null ? 0 : 1);
+			}
+			IComparable comparable = value as IComparable;
+			return comparable != null && value.GetType() == constant.value.GetType() ? comparable.CompareTo(constant.value) : string.CompareOrdinal(ToString(), constant.ToString());
+		}
+
+		public override string ToString() { return text ?? Convert.ToString(value); }
+	}
+
+	/// <summary>The list base of the planner's value lists: its id, FR adds a value, bc counts.</summary>
+	internal class INu : INb<Idr> {
+		protected readonly int id;
+
+		public INu(int id) { this.id = id; }
+
+		public virtual void FR(Idr item) { Add(item); }
+
+		public int bc() { return Count; }
+	}
+
+	/// <summary>The planner's type table: vv the value kinds, L the list kind, whose data type G gives (13, as a list column is typed).</summary>
+	internal sealed class Idq {
+		public static readonly Idq vv = new Idq();
+		public readonly Idp L = new Idp(13);
+	}
+
+	internal sealed class Idp {
+		private readonly int code;
+		public Idp(int code) { this.code = code; }
+		public int G() { return code; }
+	}
+
+	/// <summary>Whether two expressions hold the same values (lists: the same count, each pair comparing equal).</summary>
+	internal static class Idz {
+		public static bool j(Idj first, Idj second) {
+			INm a = first as INm;
+			INm b = second as INm;
+			if (a == null || b == null) {
+				return ReferenceEquals(first, second);
+			}
+			if (a.bc() != b.bc()) {
+				return false;
+			}
+			for (int i = 0; i < a.bc(); i++) {
+				if (a.FP(i).Fi(b.FP(i)) != 0) {
+					return false;
+				}
+			}
+			return true;
+		}
+	}
+}
