@@ -138,6 +138,14 @@ namespace ODataProvider
 		/// <summary>The list the items belong to.</summary>
 		public void X(string list) { this.client.SetListName(list ?? ""); }
 
+		// The names the list item listing (ListItemsActivity) calls: a setting, the list, the page
+		// token, the CAML query, and the listing (GetListItems).
+		public string setOptionalConnectionSetting(string setting) { return this.Pe(setting); }
+		public void setListName(string list) { this.X(list); }
+		public void setItemMarker(string marker) { this.client.SetNextPageToken(marker ?? ""); }
+		public void setFilter(string query) { this.client.SetQuery(query ?? ""); }
+		public void listItems() { Run(this.client.GetListItems); }
+
 		private FieldRecord Item(int item) { return (FieldRecord)this.client.GetResponseLength().O(item); }
 
 		/// <summary>Adds an item (with no field slots).</summary>

@@ -80,6 +80,9 @@ namespace ODataProvider
 		/// <summary>Puts the value under the name.</summary>
 		public static void s(this NameValueStore store, string name, object value) { store[name] = value; }
 
+		/// <summary>s under the name the list item listing (ListItemsActivity) calls.</summary>
+		public static void put(this NameValueStore store, string name, object value) { store.s(name, value); }
+
 		/// <summary>The number of names.</summary>
 		public static int e(this NameValueStore store) { return store.Count; }
 

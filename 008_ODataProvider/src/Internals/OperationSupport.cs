@@ -36,6 +36,12 @@ namespace ODataProvider
 		/// </summary>
 		public static bool b() { return false; }
 
+		// The names the list item listing (ListItemsActivity) calls these by.
+		public static bool usePlatformHttpClient() { return b(); }
+		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
+		public static string toText(string value) { return value ?? ""; }
+		public static int toInt(string value) { return GR(value); }
+
 		/// <summary>
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked
 		/// against the operation's sslcert input (CertificateFilter) for the requests that follow.
@@ -63,6 +69,9 @@ namespace ODataProvider
 		}
 
 		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
+		/// <summary>F under the name the list item listing (ListItemsActivity) calls.</summary>
+		public static bool displayimage(CommandArguments args, byte[] certificate, bool accepted) { return F(args, certificate, accepted); }
+
 		public static bool J(string wanted, string logFile, byte[] certificate, bool accepted)
 		{
 			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
@@ -82,6 +91,8 @@ namespace ODataProvider
 	{
 		/// <summary>The description elements of the inputs common to the alias's operations (none beyond the schemas the operations add).</summary>
 		public static string a(string alias) { return ""; }
+
+		public static string build(string alias) { return a(alias); }
 	}
 
 	/// <summary>The SharePoint Online security cookies kept per site by the online sign-in.</summary>

@@ -288,6 +288,12 @@ namespace ODataProvider
 		/// <summary>The input under the name at the index, or null.</summary>
 		public string LQ(string name, int index) { return this.input.AC(name, index); }
 
+		// The names the list item listing (ListItemsActivity) calls these by.
+		public string get(string name) { return this.DL(name); }
+		public void put(string name, string value) { this.LD(name, value); }
+		public int GetFieldCount(string name) { return this.DE(name); }
+		public string GetField(string name, int index) { return this.LQ(name, index); }
+
 		/// <summary>Sets an output value of the item the operation fills.</summary>
 		public void LD(string name, string value) { this.output.AI(name, value); }
 

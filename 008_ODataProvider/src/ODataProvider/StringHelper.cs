@@ -241,6 +241,9 @@ namespace ODataProvider
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool a(string text) { return string.IsNullOrEmpty(text); }
 
+		/// <summary>The text from the start, under the name the list item listing (ListItemsActivity) calls.</summary>
+		public static string substring(string text, int start) { return text.Substring(start); }
+
 		/// <summary>Whether two texts are equal, case ignored.</summary>
 		public static bool e(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
