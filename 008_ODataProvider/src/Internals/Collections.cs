@@ -47,6 +47,13 @@ namespace ODataProvider
 
 		/// <summary>Puts the value at the index.</summary>
 		public void h(object value, int index) { this[index] = value; }
+
+		/// <summary>Sets the entry at the index (h with its arguments the other way round).</summary>
+		public void a(int index, object value) { this[index] = value; }
+
+		// The names the readable operations (GetRoleAssignmentMemberActivity) call.
+		public int size() { return this.Count; }
+		public object get(int index) { return this[index]; }
 		/// <summary>Inserts the value at the index (the ones from there on move up).</summary>
 		public void l(object value, int index) { this.Insert(index, value); }
 

@@ -41,6 +41,7 @@ namespace ODataProvider
 		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
 		public static string toText(string value) { return value ?? ""; }
 		public static int toInt(string value) { return GR(value); }
+		public static string format(string text, string[] values) { return Uo(text, values); }
 
 		/// <summary>
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked

@@ -293,6 +293,7 @@ namespace ODataProvider
 		public void put(string name, string value) { this.LD(name, value); }
 		public int GetFieldCount(string name) { return this.DE(name); }
 		public string GetField(string name, int index) { return this.LQ(name, index); }
+		public void cloneandexpire() { this.Qy(); }
 
 		/// <summary>Sets an output value of the item the operation fills.</summary>
 		public void LD(string name, string value) { this.output.AI(name, value); }

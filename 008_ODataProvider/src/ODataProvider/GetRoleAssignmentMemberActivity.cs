@@ -73,6 +73,8 @@ namespace ODataProvider
 			return info;
 		}
 
+		void IParseListener.tH(ParsedEntry entry) { ReadMemberProperties(entry); }
+
 		public void ReadMemberProperties(ParsedEntry message)
 		{
 			for (int i = 0; i < message.propertyNames.size(); i++)

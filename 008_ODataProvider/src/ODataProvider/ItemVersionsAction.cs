@@ -81,6 +81,8 @@ namespace ODataProvider
         /// Builds and emits one row for one version entry; properties whose names match no column
         /// are dropped.
         /// </summary>
+        void IParseListener.tH(ParsedEntry entry) { ProcessVersions(entry); }
+
         public void ProcessVersions(ParsedEntry entry)
         {
             this.context.Qk().DB(true);
