@@ -6,7 +6,7 @@ namespace FacebookConnector
 	/// Receives parse callbacks and turns configured element and attribute paths into column
 	/// values, starting a new row at each repeat (leaf or wildcard) path.
 	/// </summary>
-	internal class XmlFlattener:XmlReaderBase, WriterBase
+	internal partial class XmlFlattener:XmlReaderBase, WriterBase
 	{
 		protected internal TokenRequest Paths;
 		protected internal bool IsAggregating;
@@ -42,7 +42,7 @@ namespace FacebookConnector
 		protected internal System.String ElementName;
 		public static int DefaultFlags = WriteFlags.all;
 		public static int DefaultOptions = WriteFlags.X;
-		public virtual void  InitializeWriter(ResultList<string> paths)
+		public virtual void  InitializeWriter(ItemList<string> paths)
 		{
 			TextParser = new DirectoryWrapper(this);
 			TextParser.SetRecursive(false);
@@ -115,12 +115,12 @@ namespace FacebookConnector
 			ThrowIfError();
 		}
 		
-		public virtual SqlParserCache<string, string> ReadFlatNodes()
+		public virtual CountingMap<string, string> ReadFlatNodes()
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamFlatten for flattening functionality.");
 		}
 		
-		public virtual SqlParserCache<string, string> ReadFlatPairs()
+		public virtual CountingMap<string, string> ReadFlatPairs()
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamFlatten for flattening functionality.");
 		}

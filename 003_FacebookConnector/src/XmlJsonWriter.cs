@@ -2,7 +2,7 @@ using System;
 
 namespace FacebookConnector {
   // Translates hierarchical element events into flat rows of named values.
-  internal class XmlJsonWriter : WriterBase {
+  internal partial class XmlJsonWriter : WriterBase {
     private TokenRequest aliasMap;
     private TokenRequest renameMap;
     protected internal SqlParserCache<string, ValueList<string>> PendingArrayValues;

@@ -193,6 +193,11 @@ namespace FacebookConnector
 		}
 	}
 
+	/// <summary>The list of objects under the name the XML readers give it.</summary>
+	internal class ObjectList : ObjectList2
+	{
+	}
+
 	/// <summary>A list of objects (a row's values, headers): d and O read, Add adds.</summary>
 	internal class ObjectList2 : List<object>
 	{
@@ -206,6 +211,11 @@ namespace FacebookConnector
 
 		/// <summary>The count.</summary>
 		public int d()
+		{
+			return Count;
+		}
+
+		public int b()
 		{
 			return Count;
 		}
@@ -264,6 +274,12 @@ namespace FacebookConnector
 		public void Clear()
 		{
 			text.Length = 0;
+		}
+
+		/// <summary>Where a text first stands in it, or -1.</summary>
+		public int O(string value)
+		{
+			return text.ToString().IndexOf(value, StringComparison.Ordinal);
 		}
 
 		/// <summary>Cuts the text back to a length.</summary>

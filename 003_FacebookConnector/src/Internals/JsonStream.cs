@@ -38,7 +38,7 @@ namespace FacebookConnector
 	internal class JsonStream : StreamBase
 	{
 		/// <summary>The rows being built.</summary>
-		protected internal JsonRows Y = new JsonRows();
+		protected internal WriteFlags Y = new WriteFlags();
 		/// <summary>The open containers.</summary>
 		protected internal JsonContainers akn = new JsonContainers();
 		/// <summary>The path of the current element.</summary>
@@ -68,7 +68,7 @@ namespace FacebookConnector
 		protected internal string akk;
 		/// <summary>The context whose output row takes each row, and the listener that then gets it.</summary>
 		protected internal IRequestContext akm;
-		protected internal IJsonRowListener M;
+		protected internal OutputSink M;
 
 		private readonly List<int> pathMarks = new List<int>();
 		private int rowDepth = -1;
@@ -395,7 +395,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Gets each row a JSON stream has written into its context's output row.</summary>
-	internal interface IJsonRowListener
+	internal interface OutputSink
 	{
 		void h(IRequestContext e);
 	}
@@ -452,13 +452,37 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The rows a JSON stream builds: Begin opens a row at a repeat path (G gives it, d tells one is
-	/// open), M(path, column, value) sets a mapped column, P(path, value) a column named by its path
-	/// (a name set twice gathers a list), End queues the row; q() takes the next queued row, whose
-	/// values C and name positions y give; M() the column of each path set.
+	/// The rows a JSON or XML stream builds: Begin (G(path)) opens a row at a repeat path (G gives
+	/// it, d tells one is open), M(path, column, value) sets a mapped column, P(path, value) a column
+	/// named by its path (a name set twice gathers a list), k(path) names a column before its value,
+	/// End (l) queues the row; q() takes the next queued row, whose values C and name positions y
+	/// give; M() the column of each path set; I() drops every row. all and X are the writer flag
+	/// sets the XML readers name as defaults (every flag, none).
 	/// </summary>
-	internal sealed class JsonRows
+	internal sealed class WriteFlags
 	{
+		public static int all = ~0;
+		public static int X = 0;
+
+		public void G(string rowPath) { Begin(rowPath); }
+		public void l() { End(); }
+
+		public void I()
+		{
+			done.Clear();
+			open = false;
+			path = "";
+		}
+
+		public void k(string e)
+		{
+			if (open && names.M(e) == null)
+			{
+				names.O(e, values.Count);
+				values.Add(null);
+			}
+		}
+
 		private readonly Queue<KeyValuePair<ArrayList, TokenRequest>> done = new Queue<KeyValuePair<ArrayList, TokenRequest>>();
 		private readonly CountingMap<string, string> paths = new CountingMap<string, string>();
 		private ArrayList values;

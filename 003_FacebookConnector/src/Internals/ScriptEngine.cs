@@ -80,9 +80,14 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>Milliseconds now (y).</summary>
+	/// <summary>Milliseconds now (y); B copies part of an array into another.</summary>
 	internal static class Clock
 	{
+		public static void B(Array source, int sourceIndex, Array target, int targetIndex, int length)
+		{
+			Array.Copy(source, sourceIndex, target, targetIndex, length);
+		}
+
 		public static long y()
 		{
 			return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;

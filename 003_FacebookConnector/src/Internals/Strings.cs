@@ -24,6 +24,25 @@ namespace FacebookConnector
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 
+		/// <summary>A name made of a format and a document's value: {0} in the format stands for the value, a format without it is followed by the value (LB).</summary>
+		public static string LB(string format, string value)
+		{
+			if (string.IsNullOrEmpty(format)) return value;
+			return format.Contains("{0}") ? format.Replace("{0}", value) : format + value;
+		}
+
+		/// <summary>Whether a path fits a pattern in which % stands for any text (pp).</summary>
+		public static bool pp(string pattern, string path)
+		{
+			return path != null && System.Text.RegularExpressions.Regex.IsMatch(path, "^" + System.Text.RegularExpressions.Regex.Escape(pattern ?? "").Replace("%", ".*") + "$");
+		}
+
+		/// <summary>Every match of a regular expression replaced (DS).</summary>
+		public static string DS(string value, string regex, string replacement)
+		{
+			return System.Text.RegularExpressions.Regex.Replace(value, regex, replacement);
+		}
+
 		/// <summary>A number as text.</summary>
 		public static string vO(int value)
 		{
