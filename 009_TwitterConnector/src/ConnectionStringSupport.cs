@@ -128,5 +128,10 @@ namespace Twitter.Connector
         {
             return Format(format, args);
         }
+
+        public static string E(string format, params object[] args)
+        {
+            return Format(format, args);
+        }
     }
 }

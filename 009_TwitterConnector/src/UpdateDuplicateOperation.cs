@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using EvdeFen.Sql;
 using EvdeFen.Sql.Util;
+using MessageFormatter = Twitter.Connector.MessageFormatter2;
 
 namespace Twitter.Connector
 {
