@@ -858,6 +858,15 @@ namespace ODataProvider
 			else File.WriteAllBytes(file, data ?? new byte[0]);
 		}
 
+		/// <summary>Whether the text holds the part, case ignored or not.</summary>
+		public static bool jW(string text, string part, bool ignoreCase)
+		{
+			return text != null && part != null && text.IndexOf(part, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal) >= 0;
+		}
+
+		/// <summary>The text percent-encoded (RFC 3986: all but the unreserved characters).</summary>
+		public static string Gm(string text) { return text == null ? null : Uri.EscapeDataString(text); }
+
 		public static string Uo(string format, object first, object second, object third) { return string.Format(format, first, second, third); }
 
 		/// <summary>
@@ -1004,5 +1013,17 @@ namespace ODataProvider
 
 		public string[] c() { return this.names.ToArray(); }
 		public string[] m() { return this.values.ToArray(); }
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>Path constants of the download operations: Uo.u the separator a server-relative path starts with.</summary>
+	internal static class LK
+	{
+		internal static class Uo
+		{
+			internal const string u = "/";
+		}
 	}
 }

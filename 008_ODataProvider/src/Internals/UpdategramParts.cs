@@ -295,6 +295,9 @@ namespace ODataProvider
 		public string GetField(string name, int index) { return this.LQ(name, index); }
 		public void cloneandexpire() { this.Qy(); }
 
+		/// <summary>The input object under the name (the connection an operation runs on ...), or null.</summary>
+		public object DD(string name) { return this.GetObject(name); }
+
 		/// <summary>Sets an output value of the item the operation fills.</summary>
 		public void LD(string name, string value) { this.output.AI(name, value); }
 

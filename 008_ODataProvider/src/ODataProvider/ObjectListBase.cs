@@ -20,6 +20,9 @@ namespace ODataProvider
 		/// <summary>The number of items.</summary>
 		public int e() { return this.g.Count; }
 
+		/// <summary>Whether an item has the key (case ignored).</summary>
+		public bool e(string key) { return this.FindIndex(null, key) >= 0; }
+
 		/// <summary>The item at the index.</summary>
 		public T h(int index)
 		{
