@@ -102,9 +102,23 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>A list of values, with the same members as ItemList.</summary>
+	/// <summary>A list of values, with the same members as ItemList; q counts, E reads by index, C(index) removes one.</summary>
 	internal class ValueList<T> : ItemList<T>
 	{
+		public int q()
+		{
+			return Count;
+		}
+
+		public T E(int index)
+		{
+			return this[index];
+		}
+
+		public void C(int index)
+		{
+			RemoveAt(index);
+		}
 	}
 
 	/// <summary>Enumerates a list (its P()); disposing ends the walk.</summary>
@@ -220,6 +234,24 @@ namespace FacebookConnector
 			return Count;
 		}
 
+		/// <summary>Widens the list with empty items to a size (k).</summary>
+		public void k(int size)
+		{
+			while (Count < size) Add(null);
+		}
+
+		/// <summary>Adds the items of another list (S).</summary>
+		public void S(ObjectList2 items)
+		{
+			AddRange(items);
+		}
+
+		/// <summary>Sets the item at an index (r).</summary>
+		public void r(object value, int index)
+		{
+			this[index] = value;
+		}
+
 		/// <summary>The item at an index.</summary>
 		public object V(int index)
 		{
@@ -245,6 +277,11 @@ namespace FacebookConnector
 		public TextBuilder(int capacity)
 		{
 			text = new System.Text.StringBuilder(capacity);
+		}
+
+		public TextBuilder(string value)
+		{
+			text = new System.Text.StringBuilder(value);
 		}
 
 		public TextBuilder Be(object value)
@@ -298,6 +335,17 @@ namespace FacebookConnector
 	internal class SqlParserCache<TKey, TValue>
 	{
 		private readonly Dictionary<TKey, TValue> items = new Dictionary<TKey, TValue>();
+
+		/// <summary>Walks the keys (M).</summary>
+		public KeyCursor M()
+		{
+			lock (items) return new KeyCursor(new ArrayList(items.Keys));
+		}
+
+		public void Clear()
+		{
+			lock (items) items.Clear();
+		}
 
 		public bool ContainsKey(TKey key)
 		{

@@ -681,7 +681,7 @@ namespace FacebookConnector
 	/// <summary>A finished row of a stream written into an output row: wg clears it, wU takes the values, wX their names by place; wf(int) the value at a place.</summary>
 	internal static class RowWriting
 	{
-		private static readonly System.Runtime.CompilerServices.ConditionalWeakTable<IParameterBag, ArrayList> pending = new System.Runtime.CompilerServices.ConditionalWeakTable<IParameterBag, ArrayList>();
+		private static readonly System.Runtime.CompilerServices.ConditionalWeakTable<IParameterBag, IList> pending = new System.Runtime.CompilerServices.ConditionalWeakTable<IParameterBag, IList>();
 
 		public static void wg(this IParameterBag row, bool clear)
 		{
@@ -689,7 +689,7 @@ namespace FacebookConnector
 			foreach (string name in row.iZ()) row.wK(name);
 		}
 
-		public static void wU(this IParameterBag row, ArrayList values)
+		public static void wU(this IParameterBag row, IList values)
 		{
 			pending.Remove(row);
 			pending.Add(row, values);
@@ -697,7 +697,7 @@ namespace FacebookConnector
 
 		public static void wX(this IParameterBag row, TokenRequest names)
 		{
-			ArrayList values;
+			IList values;
 			if (!pending.TryGetValue(row, out values)) return;
 			pending.Remove(row);
 			foreach (KeyValuePair<string, object> entry in names)
@@ -710,6 +710,24 @@ namespace FacebookConnector
 					continue;
 				}
 				for (int i = 0; i < list.Count; i++) row.mQ(entry.Key, (string)list[i], i);
+			}
+		}
+
+		/// <summary>Every value of a name (hw), replacing those it held.</summary>
+		public static void hw(this IParameterBag row, string name, IList values)
+		{
+			row.wK(name);
+			for (int i = 0; i < values.Count; i++) row.mQ(name, (string)values[i], i);
+		}
+
+		/// <summary>The names and values of another set written into this one (wL).</summary>
+		public static void wL(this IParameterBag row, IParameterBag other)
+		{
+			if (ReferenceEquals(row, other)) return;
+			foreach (string name in other.iZ())
+			{
+				row.wK(name);
+				for (int i = 0; i < other.iZ(name); i++) row.mQ(name, other.hJ(name, i), i);
 			}
 		}
 

@@ -257,6 +257,13 @@ namespace FacebookConnector
 			return value.Substring(start);
 		}
 
+		/// <summary>The text of a builder from a position on (W).</summary>
+		public static string W(TextBuilder value, int start)
+		{
+			string text = value.ToString();
+			return start >= text.Length ? "" : text.Substring(start);
+		}
+
 		public static bool C(string a, string b)
 		{
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
