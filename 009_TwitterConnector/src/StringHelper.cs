@@ -258,10 +258,14 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Message text of an exception.
+    /// Message text of an exception; also the error of a numbered failure (a checksum that doesn't match).
     /// </summary>
-    internal static class ErrorFormatter
+    internal class ErrorFormatter : ConnectorException
     {
+        public ErrorFormatter(int code, string message) : base(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message)
+        {
+        }
+
         public static string GetExceptionMessage(Exception ex)
         {
             return StringHelper.KL(ex);
