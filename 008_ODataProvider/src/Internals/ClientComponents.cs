@@ -200,6 +200,26 @@ namespace ODataProvider
 		public void Ja(string remoteName) { Run(() => this.client.UndoCheckOut(remoteName)); }
 		/// <summary>Downloads the document.</summary>
 		public void JZ(string remoteName) { Run(() => this.client.DownloadFile(remoteName)); }
+		/// <summary>Checks the document out.</summary>
+		public void Ju(string remoteName) { Run(() => this.client.CheckOutDocument(remoteName)); }
+		/// <summary>Copies the document to the folder under the name.</summary>
+		public void X(string sourceName, string targetFolder, string targetName) { Run(() => this.client.CopyDocument(sourceName, targetFolder, targetName)); }
+		/// <summary>Creates the folder in the library.</summary>
+		public void Jm(string folderName) { Run(() => this.client.AppendRequest(folderName)); }
+		/// <summary>The stream an upload reads from.</summary>
+		public void sX(ByteStream content) { this.client.j(content); }
+		/// <summary>Uploads the local file or the stream to the library under the name.</summary>
+		public void JT(string remoteName) { Run(() => this.client.SetMethodName(remoteName)); }
+		/// <summary>Looks the document up in the library by its name (GetListItems), its Document ID read.</summary>
+		public void sr(string fileName) { Run(() => this.client.GetDocumentId(fileName)); }
+		/// <summary>The value the path names in the last response (an element's path, then /@attribute).</summary>
+		public string sJ(string path)
+		{
+			int at = path.LastIndexOf("/@", StringComparison.Ordinal);
+			this.client.SelectNode(path.Substring(0, at));
+			return this.client.GetResultString(path.Substring(at + 2));
+		}
+
 		/// <summary>Lists the versions of the file; each is read back by index.</summary>
 		public void ss(string fileName) { Run(() => this.client.SetMethodNamespace(fileName)); }
 		public int b() { return this.client.GetResponseText().a(); }

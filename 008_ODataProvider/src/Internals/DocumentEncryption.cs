@@ -123,3 +123,18 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>The content of a document given as bytes (an upload of encoded content).</summary>
+	internal sealed class BinaryStream : ByteStream
+	{
+		public BinaryStream(byte[] data) : base(new System.IO.MemoryStream(data ?? new byte[0])) { }
+	}
+
+	/// <summary>The file service the operations are handed: the name of a file from its path.</summary>
+	internal sealed class FileService
+	{
+		public string QC(string path) { return System.IO.Path.GetFileName(path); }
+	}
+}

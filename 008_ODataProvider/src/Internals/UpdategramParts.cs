@@ -298,6 +298,14 @@ namespace ODataProvider
 		/// <summary>The input object under the name (the connection an operation runs on ...), or null.</summary>
 		public object DD(string name) { return this.GetObject(name); }
 
+		/// <summary>The service of that name the operations are handed (file.service: file names from paths), or the object set under it.</summary>
+		public object DQ(string name)
+		{
+			object service = this.GetObject(name);
+			if (service == null && string.Equals(name, "file.service", StringComparison.OrdinalIgnoreCase)) service = new FileService();
+			return service;
+		}
+
 		/// <summary>Sets an output value of the item the operation fills.</summary>
 		public void LD(string name, string value) { this.output.AI(name, value); }
 
