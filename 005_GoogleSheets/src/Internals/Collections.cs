@@ -74,6 +74,18 @@ namespace GoogleSheets {
 	/// <summary>An untyped list: g counts, p gets by index, j removes at an index.</summary>
 	public class ItemList : ArrayList {
 		public int g() { return Count; }
+		/// <summary>The readable names the XMPP client uses.</summary>
+		public int GetCount() { return Count; }
+		public object GetItem(int index) { return this[index]; }
+		public object ItemAt(int index) { return this[index]; }
+		public void SetItem(object item, int index) { this[index] = item; }
+		/// <summary>Cuts the list to a length, or fills it with nulls to it.</summary>
+		public void SetSize(int size) {
+			if (size < Count) RemoveRange(size, Count - size);
+			while (Count < size) Add(null);
+		}
+		public void RemoveItem(object item) { Remove(item); }
+		public void RemoveItemAt(int index) { RemoveAt(index); }
 		public object p(int index) { return this[index]; }
 		public object j(int index) {
 			object item = this[index];

@@ -9,9 +9,14 @@ namespace GoogleSheets {
 	internal class ApiException2 : Exception {
 		private readonly int code;
 		public ApiException2(int code, string message) : base(message) { this.code = code; }
+		public ApiException2(Exception inner, int code, string message) : base(message, inner) { this.code = code; }
+		/// <summary>An I/O failure as a protocol error (code 611).</summary>
+		public ApiException2(Exception inner) : base(inner == null ? "" : inner.Message, inner) { this.code = 611; }
 		public int GetCode() { return code; }
+		public string GetMessageText() { return Message; }
 		/// <summary>The message of an exception.</summary>
 		public static string A(Exception e) { return e == null ? "" : e.Message; }
+		public static string GetMessage(Exception e) { return A(e); }
 	}
 
 	/// <summary>
@@ -73,6 +78,24 @@ namespace GoogleSheets {
 
 		/// <summary>The text with a transform applied (its UTF-8 bytes).</summary>
 		public static string W(int transform, string text) { return Ro(g(transform, RK(text))); }
+
+		/// <summary>The readable names of the XMPP client: the same helpers, and URL encoding as transform 3 of text.</summary>
+		public static bool EqualsIgnoreCase(string a, string b) { return cx(a, b); }
+		public static string[] Split(string text, string separator, bool trim) { return h(text, separator, trim); }
+		public static string Join(string[] parts, string separator) { return string.Join(separator, parts); }
+		public static string Substring(string text, int start, int end) { return K(text, start, end); }
+		public static byte[] IntToBytes(int value) { return t(value, 4); }
+		public static string BytesToString(byte[] data) { return Ro(data); }
+		public static byte[] StringToBytes(string text) { return RK(text); }
+		public static byte[] EncodeBytes(int transform, byte[] data) { return g(transform, data); }
+		public static string EncodeText(int transform, string text) { return W(transform, text); }
+		public static string Encode(int transform, string text) { return transform == 3 ? Uri.EscapeDataString(text ?? "") : W(transform, text); }
+		public static string Decode(int transform, string text) { return Ro(Undo(transform, Encoding.ASCII.GetBytes(text ?? ""))); }
+		public static byte[] DecodeBase64(string text) { return Convert.FromBase64String(text ?? ""); }
+		public static byte[] Base64Encode(byte[] data, int offset, int count, bool lineBreaks) {
+			return Encoding.ASCII.GetBytes(Convert.ToBase64String(data, offset, count, lineBreaks ? Base64FormattingOptions.InsertLineBreaks : Base64FormattingOptions.None));
+		}
+		public static long ParseLong(string text) { long value; return long.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? value : 0L; }
 	}
 
 	/// <summary>A fresh random value as hex text (client nonces).</summary>
@@ -120,6 +143,9 @@ namespace GoogleSheets {
 	/// <summary>Wakes the threads that wait on a component's lock (after an action ran).</summary>
 	internal static class XmppHashUtil {
 		public static void p(object syncRoot) { System.Threading.Monitor.PulseAll(syncRoot); }
+		public static void PulseAll(object syncRoot) { p(syncRoot); }
+		/// <summary>Sets a value in a table.</summary>
+		public static void Put(System.Collections.Hashtable table, object key, object value) { table[key] = value; }
 	}
 
 	/// <summary>The component an ActionDispatcher runs queued actions on: text and data writes, completions and resets, under its lock (dny).</summary>

@@ -10,12 +10,13 @@ namespace GoogleSheets {
 	/// and group operations). A path is absolute ("/feed/entry[2]/title", "/" the root element) or
 	/// relative to the current element ("./gd:name", ".."); a step is a name (its prefix, if any,
 	/// must name the element's namespace: the document's own prefixes or a CustomNamespace setting),
-	/// "*", with an optional 1-based index or [@attr='value']. The current element gives its name,
+	/// "*" (or nothing), with an optional 1-based index or [@attr='value']; a prefix no namespace
+	/// is known for matches by the local name. The current element gives its name,
 	/// text and attributes and those of its child elements, under the readers' names.
 	/// </summary>
-	internal sealed class FeedCacheSettings {
+	internal class FeedCacheSettings {
 		private XmlDocument document;
-		private XmlElement current;
+		protected internal XmlElement current;
 		private string currentPath = "/";
 		private readonly Dictionary<string, string> namespaces = new Dictionary<string, string>();
 		/// <summary>Keeps the whole document (always kept).</summary>
@@ -36,12 +37,21 @@ namespace GoogleSheets {
 
 		/// <summary>Reads the document; the current element is the root.</summary>
 		public void oT(string text) {
-			document = new XmlDocument();
-			document.XmlResolver = null;
-			document.LoadXml(text);
+			XmlDocument loaded = new XmlDocument();
+			loaded.XmlResolver = null;
+			loaded.LoadXml(text);
+			Load(loaded);
+		}
+
+		/// <summary>Takes a document read elsewhere; the current element is the root.</summary>
+		protected internal void Load(XmlDocument loaded) {
+			document = loaded;
 			current = document.DocumentElement;
 			currentPath = "/";
 		}
+
+		/// <summary>Whether the path names an element.</summary>
+		protected internal bool Exists(string path) { return Resolve(path) != null; }
 
 		/// <summary>Forgets the document and the custom prefixes.</summary>
 		public void qb() { document = null; current = null; currentPath = "/"; namespaces.Clear(); }
@@ -95,9 +105,10 @@ namespace GoogleSheets {
 		public string oa(int index) { return Attributes()[index].NamespaceURI; }
 		public string oV(int index) { return Attributes()[index].Value; }
 		public string GetAttributeValue(int index) { return Attributes()[index].Value; }
+		/// <summary>The value of an attribute by name; "" when the element has none of that name.</summary>
 		public string GetAttribute(string name) {
 			foreach (XmlAttribute attribute in Attributes()) if (attribute.Name == name || attribute.LocalName == name) return attribute.Value;
-			return null;
+			return "";
 		}
 
 		private List<XmlElement> Children() {
@@ -132,7 +143,7 @@ namespace GoogleSheets {
 		private XmlElement Step(XmlNode parent, string step) {
 			string name = step, predicate = null;
 			int open = step.IndexOf('[');
-			if (open > 0 && step.EndsWith("]")) {
+			if (open >= 0 && step.EndsWith("]")) {
 				name = step.Substring(0, open);
 				predicate = step.Substring(open + 1, step.Length - open - 2).Trim();
 			}
@@ -147,6 +158,7 @@ namespace GoogleSheets {
 					return null;
 				}
 			}
+			if (name.Length == 0) name = "*";
 			string prefix = null, local = name;
 			int colon = name.IndexOf(':');
 			if (colon > 0) { prefix = name.Substring(0, colon); local = name.Substring(colon + 1); }
@@ -154,7 +166,7 @@ namespace GoogleSheets {
 			foreach (XmlNode node in parent.ChildNodes) {
 				XmlElement element = node as XmlElement;
 				if (element == null || (local != "*" && element.LocalName != local)) continue;
-				if (prefix != null && element.Prefix != prefix && element.NamespaceURI != NamespaceOf(prefix)) continue;
+				if (prefix != null && element.Prefix != prefix && !string.IsNullOrEmpty(NamespaceOf(prefix)) && element.NamespaceURI != NamespaceOf(prefix)) continue;
 				if (attribute != null) {
 					string value = element.GetAttribute(attribute);
 					if (!element.HasAttribute(attribute) || (attributeValue != null && value != attributeValue)) continue;

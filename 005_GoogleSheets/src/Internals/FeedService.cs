@@ -155,8 +155,9 @@ namespace GoogleSheets {
 			}
 		}
 
-		/// <summary>Keeps a result under a title (the operation's log).</summary>
+		/// <summary>Keeps a result under a title (the operation's log; I is its other name).</summary>
 		protected internal void Publish(string title, object details) { agt.aG(title, details); }
+		protected internal void I(string title, object details) { Publish(title, details); }
 
 		/// <summary>A feed date (RFC 3339) as the sortable local form; text that does not read stays as it is.</summary>
 		protected internal static string FormatDate(string text) {
@@ -184,7 +185,10 @@ namespace GoogleSheets {
 	}
 
 	internal static partial class ErrorContext {
-		/// <summary>Whether the inputs of an operation are traced (the log at verbosity 3 or more); and tracing them.</summary>
+		/// <summary>
+		/// Whether the operations run traced on a restricted hosted platform (s, IsTraceEnabled,
+		/// IsInitialized), and tracing their inputs there (OU, TraceInputs, Initialize): never here.
+		/// </summary>
 		public static bool s() { return false; }
 		public static void OU(IRequestContext context, string title) { }
 		public static bool IsTraceEnabled() { return s(); }

@@ -41,6 +41,13 @@ namespace GoogleSheets {
 		public char Nq(int index) { return value[index]; }
 		public string NK(int index) { return value.Substring(index); }
 		public override string ToString() { return value; }
+		/// <summary>The readable names a query-string builder uses: Load sets the text, AppendText and AppendChar add to it, GetText gives it.</summary>
+		public void Load(string text) { K(text); }
+		public void SetSeparator(char separator) { this.separator = separator; }
+		public void AppendText(string text) { value += text; }
+		public void AppendChar(char c) { value += c; }
+		public string GetText() { return value; }
+		private char separator = '&';
 	}
 
 	/// <summary>A string builder for header values: JM appends, O gives the text.</summary>
@@ -51,5 +58,10 @@ namespace GoogleSheets {
 		public StringBuilderWrapper JM(string value) { text.Append(value); return this; }
 		public string O() { return text.ToString(); }
 		public override string ToString() { return text.ToString(); }
+		/// <summary>The readable names the XMPP client uses: Append, GetString, SetLength.</summary>
+		public StringBuilderWrapper Append(string value) { text.Append(value); return this; }
+		public StringBuilderWrapper Append(char value) { text.Append(value); return this; }
+		public string GetString() { return text.ToString(); }
+		public void SetLength(int length) { text.Length = length; }
 	}
 }

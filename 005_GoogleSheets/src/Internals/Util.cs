@@ -338,6 +338,8 @@ namespace GoogleSheets {
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
 		public static int W(string value) { return ErrorContext.YD(value, 0); }
+		/// <summary>A whole number as long; throws when the text is none.</summary>
+		public static long R(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}
 
 	/// <summary>
