@@ -2,13 +2,13 @@ using System;
 
 namespace FacebookConnector
 {
-	internal class XmlReaderBase
+	internal partial class XmlReaderBase
 	{
 		/// <summary>
 		/// Tracks the open element names and, per depth, how many earlier siblings had the same
 		/// name, giving each element a zero-based repeat index.
 		/// </summary>
-		public sealed class PathStack
+		public sealed partial class PathStack
 		{
 			private string[] names = new string[16];
 			private int[] counts = new int[16];

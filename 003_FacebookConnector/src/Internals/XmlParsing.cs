@@ -274,3 +274,14 @@ namespace FacebookConnector
 		void ei(string name);
 	}
 }
+
+namespace FacebookConnector
+{
+	/// <summary>The attributes of the element that starts as the key path and flattening writers read them: u counts them, M gives a name, j a value.</summary>
+	internal static class DirectoryWrapperAttributes
+	{
+		public static int u(this DirectoryWrapper parser) { return parser.GetSecondCount(); }
+		public static string M(this DirectoryWrapper parser, int index) { return parser.GetSecondNameAt(index); }
+		public static string j(this DirectoryWrapper parser, int index) { return parser.GetSecondPathAt(index); }
+	}
+}
