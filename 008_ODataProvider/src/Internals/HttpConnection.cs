@@ -867,6 +867,16 @@ namespace ODataProvider
 		/// <summary>The text percent-encoded (RFC 3986: all but the unreserved characters).</summary>
 		public static string Gm(string text) { return text == null ? null : Uri.EscapeDataString(text); }
 
+		/// <summary>The values of the item whose names match the pattern ("param:*"), under the rest of their names.</summary>
+		public static NameValueStore UZ(BuilderState item, string pattern)
+		{
+			string prefix = pattern.TrimEnd('*');
+			NameValueStore values = new NameValueStore();
+			foreach (string name in item.Dw())
+				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) values.s(name.Substring(prefix.Length), item.Dk(name));
+			return values;
+		}
+
 		public static string Uo(string format, object first, object second, object third) { return string.Format(format, first, second, third); }
 
 		/// <summary>
@@ -955,8 +965,13 @@ namespace ODataProvider
 
 namespace ODataProvider
 {
+	/// <summary>Runs a request handler with a method and keeps the body of the response (HttpExecutor; HttpRequestExecutor calls it Cr).</summary>
+	internal sealed class Cr : HttpExecutor
+	{
+	}
+
 	/// <summary>Runs a request handler with a method and keeps the body of the response.</summary>
-	internal sealed class Cr : IHeaderSink, IBodySink
+	internal class HttpExecutor : IHeaderSink, IBodySink
 	{
 		private readonly MemoryStream body = new MemoryStream();
 
@@ -968,6 +983,9 @@ namespace ODataProvider
 			finally { handler.Reset(); }
 			return this.body.ToArray();
 		}
+
+		/// <summary>The body of the last response as UTF-8 text.</summary>
+		public string N() { return Encoding.UTF8.GetString(this.body.ToArray()); }
 
 		public void OnData(int direction, long total, int kind, byte[] data)
 		{

@@ -1,8 +1,9 @@
 namespace ODataProvider {
 using System;
 
-// The metadata model of the REST path (tables, columns, option groups, response envelopes),
-// moved out of rsbwrap190_csharp4_x86.cs, whose other classes stay out of the build.
+// The metadata model of the REST path (tables, columns, option groups, response envelopes) and
+// the OAuth parameter pair (TokenPair), moved out of rsbwrap190_csharp4_x86.cs, whose other
+// classes stay out of the build.
 
 internal class OptionGroup {
 	internal StringDictionary<string,string> Options=new StringDictionary<string,string>();
@@ -83,5 +84,41 @@ internal class ColumnMetadata2 {
 	internal int Scale=-1;
 	internal int MaxLength=-1;
 	internal int Position=-1;
+}
+internal class TokenPair {
+	private string token;
+	private string secret;
+	private bool enabled;
+	internal TokenPair():this("","",true)
+	{
+	}
+	internal TokenPair(string token,string secret):this(token,secret,true)
+	{
+	}
+	internal TokenPair(string token,string secret,bool enabled)
+	{
+		this.token=token;
+		this.secret=secret;
+		this.enabled=enabled;
+	}
+	internal string GetToken()
+	{
+		string result=token;
+		return result;
+	}
+	internal string GetSecret()
+	{
+		string result=secret;
+		return result;
+	}
+	internal bool IsEnabled()
+	{
+		bool result=enabled;
+		return result;
+	}
+	internal void SetSecret(string value)
+	{
+		secret=value;
+	}
 }
 }

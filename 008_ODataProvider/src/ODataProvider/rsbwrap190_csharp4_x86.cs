@@ -148,42 +148,6 @@ internal class JwtBuilder {
 		return token;
 	}
 }
-internal class TokenPair {
-	private string token;
-	private string secret;
-	private bool enabled;
-	internal TokenPair():this("","",true)
-	{
-	}
-	internal TokenPair(string token,string secret):this(token,secret,true)
-	{
-	}
-	internal TokenPair(string token,string secret,bool enabled)
-	{
-		this.token=token;
-		this.secret=secret;
-		this.enabled=enabled;
-	}
-	internal string GetToken()
-	{
-		string result=token;
-		return result;
-	}
-	internal string GetSecret()
-	{
-		string result=secret;
-		return result;
-	}
-	internal bool IsEnabled()
-	{
-		bool result=enabled;
-		return result;
-	}
-	internal void SetSecret(string value)
-	{
-		secret=value;
-	}
-}
 internal class HttpRequestHelper {
 	internal static string SendRequest(string user,string password,string url,BuilderState settings)
 	{
