@@ -34,15 +34,28 @@ namespace GoogleSheets {
 		public void p(string value) { contentType = value; }
 	}
 
-	/// <summary>One HTTP request on its settings (the search and maps operations); t releases it.</summary>
+	/// <summary>
+	/// One HTTP request on its settings (the search and maps operations): sent by its executor (B
+	/// sets it; R sends a GET), N gives the response's content type; t releases it.
+	/// </summary>
 	internal sealed class HttpRequest {
 		internal readonly HttpClientSettings settings;
+		internal string contentType;
+		private HttpExecutor executor;
 		public HttpRequest(HttpClientSettings settings) { this.settings = settings; }
+		public void B(HttpExecutor executor) { this.executor = executor; }
+		public void R() { (executor ?? (executor = new HttpExecutor())).R(this, "GET"); }
+		public string N() { return contentType; }
 		public void t() { }
 	}
 
-	/// <summary>Sends a request and gives the response text; a status of 400 or more throws with it.</summary>
+	/// <summary>
+	/// Sends a request and gives the response text (p gives the last one again); a status of 400 or
+	/// more throws with it, the text still kept.
+	/// </summary>
 	internal sealed class HttpExecutor {
+		private string text;
+		public string p() { return text; }
 		public string R(HttpRequest request, string method) {
 			System.Net.HttpWebRequest web = (System.Net.HttpWebRequest)System.Net.WebRequest.Create(request.settings.GetUrl());
 			web.Method = method;
@@ -57,7 +70,8 @@ namespace GoogleSheets {
 			}
 			using (response)
 			using (System.IO.StreamReader reader = new System.IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)) {
-				string text = reader.ReadToEnd();
+				request.contentType = response.ContentType;
+				text = reader.ReadToEnd();
 				if ((int)response.StatusCode >= 400) throw new ApiException(ErrorContext.fP((int)response.StatusCode), text);
 				return text;
 			}

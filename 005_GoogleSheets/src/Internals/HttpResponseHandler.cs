@@ -11,8 +11,9 @@ namespace GoogleSheets {
 		void xV(IRequestContext context);
 	}
 
-	/// <summary>A response handler that takes the rows of a response one by one (the writers' Attach looks for it).</summary>
+	/// <summary>A response handler that takes the rows of a response one by one (the writers' Attach looks for it): AdvancePage takes a row made in the context's output row.</summary>
 	internal interface IPagingHandler {
+		void AdvancePage(IRequestContext context);
 	}
 
 	/// <summary>
@@ -68,6 +69,9 @@ namespace GoogleSheets {
 			for (int i = 0; i < steps.GetCount(); i++)
 				if (steps.ItemAt(i).HasFooter()) steps.ItemAt(i).OnStart(context);
 		}
+
+		/// <summary>A row of a paged reader (ResultWriter): as any row the reader made.</summary>
+		public void AdvancePage(IRequestContext context) { xV(context); }
 
 		/// <summary>A row the reader made in the context's output row: the steps shape it, then it is pushed.</summary>
 		public void xV(IRequestContext context) {
