@@ -49,6 +49,8 @@ namespace ceo190K {
 		public int u() { return Count; }
 		public object m(int index) { return this[index]; }
 		public object B(int index) { return this[index]; }
+		/// <summary>Inserts an entry at a place.</summary>
+		public void m(int index, object value) { Insert(index, value); }
 		/// <summary>The last entry.</summary>
 		public object x() { return Count == 0 ? null : this[Count - 1]; }
 		/// <summary>Sets the entry at a place.</summary>

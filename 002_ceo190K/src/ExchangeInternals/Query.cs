@@ -23,6 +23,13 @@ namespace ceo190K {
 			return string.Equals(Plain(a), Plain(b), StringComparison.OrdinalIgnoreCase);
 		}
 
+		/// <summary>The bytes of a text, one a character (its low eight bits).</summary>
+		public static byte[] Vb(string text) {
+			byte[] bytes = new byte[text.Length];
+			for (int i = 0; i < text.Length; i++) bytes[i] = (byte)text[i];
+			return bytes;
+		}
+
 		private static string Plain(string name) {
 			if (name != null && name.Length > 1 && (name[0] == '[' || name[0] == '"' || name[0] == '`')) {
 				return name.Substring(1, name.Length - 2);

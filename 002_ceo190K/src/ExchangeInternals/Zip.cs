@@ -1,0 +1,269 @@
+using System;
+using System.IO;
+using System.IO.Compression;
+using System.Text;
+
+namespace ceo190K {
+	/// <summary>
+	/// The ZIP component the JAR writer VuA runs on, over System.IO.Compression: O holds the entries, ld writes them
+	/// into the archive file, lM reads the entry list of the archive file, wl extracts one entry of the archive read.
+	/// </summary>
+	internal class Vub {
+		/// <summary>The entries (VAF), added through lX.</summary>
+		protected internal IOH O = new IOH();
+		/// <summary>What the component does now: 0 idle, 1 reading the archive, 2 writing it.</summary>
+		protected internal int chh;
+		/// <summary>Set to stop: no further entry is written or extracted.</summary>
+		protected internal bool chi;
+		/// <summary>The listener told of each entry written or extracted.</summary>
+		protected internal LH chn;
+		/// <summary>The archive read by lM.</summary>
+		protected internal VCr a;
+		/// <summary>The archive file.</summary>
+		public string ArchiveFile = "";
+		/// <summary>The folder that entries read from the archive are extracted into.</summary>
+		public string ExtractToPath = "";
+		private string charset = "";
+
+		/// <summary>The owner and the context it runs in (the listener is taken by the subclass).</summary>
+		public Vub(object owner, object context) { }
+
+		/// <summary>The encoding of the entry names ("" for the archive's own).</summary>
+		protected internal void p(string value) { charset = Y(value); }
+
+		/// <summary>Fails with a coded error.</summary>
+		protected internal void p(int code, string message) {
+			throw new bA(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
+		}
+
+		/// <summary>A property value: null is "".</summary>
+		protected internal string Y(string value) { return value ?? ""; }
+
+		/// <summary>Whether the component is reading or writing an archive.</summary>
+		protected internal bool u() { return chh != 0; }
+
+		/// <summary>Adds a new entry.</summary>
+		protected internal virtual void lX() { O.Add(new VAF()); }
+
+		/// <summary>An I/O failure as the component's error.</summary>
+		protected internal void C(IOException ex) { throw new Ab(ex); }
+
+		/// <summary>Tells the listener an entry starts; it may set skip[0] to pass over it.</summary>
+		protected internal void A(int index, bool[] skip) {
+			if (chn != null) chn.A(index, skip);
+		}
+
+		/// <summary>Tells the listener an entry is done.</summary>
+		protected internal void B(int index) {
+			if (chn != null) chn.B(index);
+		}
+
+		private Encoding NameEncoding() {
+			return charset.Length == 0 ? null : Encoding.GetEncoding(charset);
+		}
+
+		/// <summary>Writes every entry into the archive file.</summary>
+		public virtual void ld() {
+			if (u()) p(125, "Component is busy.");
+			if (ArchiveFile.Length == 0) p(119, "A valid archive filename must be specified.");
+			chh = 2;
+			try {
+				using (VCs output = new VCs(new FileStream(ArchiveFile, FileMode.Create, FileAccess.ReadWrite), NameEncoding())) {
+					for (int index = 0; index < O.u() && !chi; index++) {
+						Ft(index, output);
+					}
+				}
+			} catch (IOException ex) {
+				C(ex);
+			} finally {
+				chh = 0;
+			}
+		}
+
+		/// <summary>Writes one entry: a folder (attribute 16) as its name, else the content of its file.</summary>
+		protected internal virtual void Ft(int index, VCs output) {
+			VAF entry = (VAF)O.m(index);
+			bool[] skip = new bool[1];
+			A(index, skip);
+			if (skip[0]) return;
+			VCI header = new VCI(entry.r());
+			header.T(8);
+			header.Pb(entry.a);
+			bool folder = (entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal);
+			if (!folder && File.Exists(entry.iK())) {
+				header.time = File.GetLastWriteTime(entry.iK());
+			} else {
+				header.mQ();
+			}
+			output.gd(header);
+			if (!folder) {
+				byte[] content = File.ReadAllBytes(entry.iK());
+				output.cc(content, 0, content.Length);
+			}
+			output.Md();
+			B(index);
+		}
+
+		/// <summary>Reads the entry list of the archive file; each entry's file is its name under ExtractToPath.</summary>
+		public virtual void lM() {
+			if (u()) p(125, "Component is busy.");
+			if (ArchiveFile.Length == 0) p(119, "A valid archive filename must be specified.");
+			chh = 1;
+			try {
+				if (a != null) a.Dispose();
+				a = new VCr(ArchiveFile, NameEncoding());
+				O.Clear();
+				for (int index = 0; index < a.f(); index++) {
+					VCI header = a.Q(index);
+					lX();
+					VAF entry = (VAF)O.m(index);
+					entry.B(header.name);
+					entry.Z(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
+					entry.K(header.attributes);
+				}
+			} catch (IOException ex) {
+				O.Clear();
+				C(ex);
+			} finally {
+				chh = 0;
+			}
+		}
+
+		/// <summary>Extracts one entry of the archive read: a folder is created, a file written.</summary>
+		protected internal virtual void wl(int index) {
+			VAF entry = (VAF)O.m(index);
+			try {
+				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
+					Directory.CreateDirectory(entry.iK());
+				} else {
+					k(entry.iK(), entry.r(), a.u(index), a.Q(index).mN(), index);
+				}
+			} catch (IOException ex) {
+				C(ex);
+			}
+		}
+
+		/// <summary>Writes the data of an entry (name) to a file (path) with its time; false when the listener skips it.</summary>
+		protected internal bool k(string path, string name, Stream data, DateTime time, int index) {
+			using (data) {
+				bool[] skip = new bool[1];
+				A(index, skip);
+				if (skip[0] || chi) return false;
+				string folder = Path.GetDirectoryName(path);
+				if (!string.IsNullOrEmpty(folder)) Directory.CreateDirectory(folder);
+				using (FileStream file = new FileStream(path, FileMode.Create, FileAccess.Write)) {
+					data.CopyTo(file);
+				}
+				File.SetLastWriteTime(path, time);
+				B(index);
+				return true;
+			}
+		}
+
+		/// <summary>Back to the settings of a new component: no entries, no archive read.</summary>
+		public virtual void ls() {
+			if (a != null) a.Dispose();
+			a = null;
+			O.Clear();
+			chi = false;
+			chh = 0;
+			charset = "";
+			ArchiveFile = "";
+			ExtractToPath = "";
+		}
+	}
+
+	/// <summary>The listener of a ZIP component: A when an entry starts (skip[0] passes over it), B when it is done.</summary>
+	internal interface LH {
+		void A(int index, bool[] skip);
+		void B(int index);
+	}
+
+	/// <summary>An entry of a ZIP component: its name in the archive, its file on disk and its attributes (16 a folder).</summary>
+	internal class VAF {
+		private string name = "";
+		private string file = "";
+		internal int a;
+		internal string comment = "";
+
+		public string r() { return name; }
+		public void B(string value) { name = value ?? ""; }
+		/// <summary>The file the entry is written from or extracted to.</summary>
+		public string iK() { return file; }
+		public void Z(string value) { file = value ?? ""; }
+		public void K(int value) { a = value; }
+		/// <summary>The entry's comment, kept with it (System.IO.Compression writes none).</summary>
+		public void j(string value) { comment = value ?? ""; }
+	}
+
+	/// <summary>The header of an entry written or read: name, method (8 deflated, 0 stored), time, attributes, extra field.</summary>
+	internal class VCI {
+		internal string name;
+		internal int method = 8;
+		internal DateTime time = DateTime.Now;
+		internal int attributes;
+		/// <summary>The extra field (System.IO.Compression writes none; it stays with the header).</summary>
+		internal byte[] extra = new byte[0];
+
+		public VCI(string name) { this.name = name; }
+		public void PP(byte[] value) { extra = value ?? new byte[0]; }
+		public void T(int value) { method = value; }
+		/// <summary>Dates the entry now.</summary>
+		public void mQ() { time = DateTime.Now; }
+		public void Pb(int value) { attributes = value; }
+		public DateTime mN() { return time; }
+	}
+
+	/// <summary>Writes entries into a ZIP archive: gd starts one, cc writes its data, Md ends it.</summary>
+	internal sealed class VCs : IDisposable {
+		private readonly ZipArchive archive;
+		private Stream current;
+
+		public VCs(Stream output, Encoding names) {
+			archive = new ZipArchive(output, ZipArchiveMode.Create, false, names);
+		}
+
+		public void gd(VCI header) {
+			Md();
+			ZipArchiveEntry entry = archive.CreateEntry(header.name, header.method == 0 ? CompressionLevel.NoCompression : CompressionLevel.Optimal);
+			entry.LastWriteTime = header.time;
+			entry.ExternalAttributes = header.attributes;
+			current = entry.Open();
+		}
+
+		public void cc(byte[] buffer, int offset, int count) { current.Write(buffer, offset, count); }
+
+		public void Md() {
+			if (current != null) current.Dispose();
+			current = null;
+		}
+
+		public void Dispose() {
+			Md();
+			archive.Dispose();
+		}
+	}
+
+	/// <summary>Reads a ZIP archive: f counts the entries, Q gives one's header, u opens its data.</summary>
+	internal sealed class VCr : IDisposable {
+		private readonly ZipArchive archive;
+
+		public VCr(string file, Encoding names) {
+			archive = new ZipArchive(new FileStream(file, FileMode.Open, FileAccess.Read), ZipArchiveMode.Read, false, names);
+		}
+
+		public int f() { return archive.Entries.Count; }
+
+		public VCI Q(int index) {
+			ZipArchiveEntry entry = archive.Entries[index];
+			VCI header = new VCI(entry.FullName);
+			header.time = entry.LastWriteTime.LocalDateTime;
+			header.attributes = entry.ExternalAttributes;
+			return header;
+		}
+
+		public Stream u(int index) { return archive.Entries[index].Open(); }
+
+		public void Dispose() { archive.Dispose(); }
+	}
+}
