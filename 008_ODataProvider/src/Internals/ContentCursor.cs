@@ -173,40 +173,11 @@ namespace ODataProvider
 			return node;
 		}
 
-		private static string ReadString(string text, ref int position)
-		{
-			Expect(text, ref position, '"');
-			StringBuilder value = new StringBuilder();
-			while (text[position] != '"')
-			{
-				char c = text[position++];
-				if (c != '\\') { value.Append(c); continue; }
-				char e = text[position++];
-				switch (e)
-				{
-					case 'n': value.Append('\n'); break;
-					case 'r': value.Append('\r'); break;
-					case 't': value.Append('\t'); break;
-					case 'b': value.Append('\b'); break;
-					case 'f': value.Append('\f'); break;
-					case 'u': value.Append((char)Convert.ToInt32(text.Substring(position, 4), 16)); position += 4; break;
-					default: value.Append(e); break;
-				}
-			}
-			position++;
-			return value.ToString();
-		}
+		private static string ReadString(string text, ref int position) { return JsonTokenReader.ReadString(text, ref position); }
 
-		private static void Expect(string text, ref int position, char c)
-		{
-			if (position >= text.Length || text[position] != c) throw new CompileException("JsonParse", "Expected '" + c + "' at " + position + " of the JSON document.");
-			position++;
-		}
+		private static void Expect(string text, ref int position, char c) { JsonTokenReader.Expect(text, ref position, c); }
 
-		private static void SkipSpace(string text, ref int position)
-		{
-			while (position < text.Length && char.IsWhiteSpace(text[position])) position++;
-		}
+		private static void SkipSpace(string text, ref int position) { JsonTokenReader.SkipSpace(text, ref position); }
 	}
 }
 

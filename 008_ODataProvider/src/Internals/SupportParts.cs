@@ -216,7 +216,7 @@ namespace ODataProvider
 			if (literal != "null") handler.AppendText(literal);
 		}
 
-		private static string ReadString(string text, ref int position)
+		internal static string ReadString(string text, ref int position)
 		{
 			Expect(text, ref position, '"');
 			StringBuilder value = new StringBuilder();
@@ -240,13 +240,13 @@ namespace ODataProvider
 			return value.ToString();
 		}
 
-		private static void Expect(string text, ref int position, char c)
+		internal static void Expect(string text, ref int position, char c)
 		{
 			if (position >= text.Length || text[position] != c) throw new CompileException("JsonParse", "Expected '" + c + "' at " + position + " of the JSON document.");
 			position++;
 		}
 
-		private static void SkipSpace(string text, ref int position)
+		internal static void SkipSpace(string text, ref int position)
 		{
 			while (position < text.Length && char.IsWhiteSpace(text[position])) position++;
 		}
