@@ -16,6 +16,13 @@ namespace FacebookConnector
         /// </summary>
         void Ba(string str, string str2);
         void Fl();
+        /// <summary>
+        /// Fd makes a new empty row, Fc gives the output row (GetOutput), Fe the current item
+        /// (GetCurrent).
+        /// </summary>
+        ColumnInfo Fd();
+        ColumnInfo Fc();
+        ColumnInfo Fe();
         ColumnInfo GetOutput();
         ColumnInfo GetSettings();
         int GetInt(string str);

@@ -8,7 +8,7 @@ namespace FacebookConnector {
 	/// Collects rows pushed by the reader. When boolean conversion is on, each row is copied and
 	/// its boolean columns are rewritten to "1" or "0" before it is stored.
 	/// </summary>
-	class RowCacheWriter : IRowSink {
+	partial class RowCacheWriter : IRowSink {
     ColumnInfo template;
 
     ColumnList<ColumnInfo> records=new ColumnList<ColumnInfo>();

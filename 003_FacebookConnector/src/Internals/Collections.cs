@@ -66,6 +66,27 @@ namespace FacebookConnector
 		{
 			return new RecordEnumerator<T>(this);
 		}
+
+		/// <summary>The count (y), the item at an index (V), removing one (f), adding a collection's items (D).</summary>
+		public int y()
+		{
+			return Count;
+		}
+
+		public T V(int index)
+		{
+			return this[index];
+		}
+
+		public void f(int index)
+		{
+			RemoveAt(index);
+		}
+
+		public void D(ICollection items)
+		{
+			foreach (object item in items) Add((T)item);
+		}
 	}
 
 	/// <summary>A list of results (rows, names), with the same members as ItemList.</summary>

@@ -131,6 +131,17 @@ namespace FacebookConnector
 		public string BS(string name, bool emptyAsNull) { string v = wf(name); return emptyAsNull && v == "" ? null : v; }
 		public ElementList Br(string name, bool unused) { ElementList list = new ElementList(); list.AddRange(ValuesOf(name)); return list; }
 		public void Bz(string name, string value) { hQ(name, value); }
+		/// <summary>Every value of another row copied in (BO); with keep, names this row holds keep their values.</summary>
+		public void BO(ResultRow other, bool keep)
+		{
+			foreach (string name in other.iZ())
+			{
+				if (keep && iZ(name) > 0) continue;
+				wK(name);
+				List<string> list = other.ValuesOf(name);
+				for (int i = 0; i < list.Count; i++) mQ(name, list[i], i);
+			}
+		}
 		/// <summary>The names (Bx): those that match a pattern with * wildcards, or all for none.</summary>
 		public ElementList Bx(string pattern, bool unused) { ElementList list = new ElementList(); list.AddRange(pattern == null ? iZ() : GetNamesLike(pattern)); return list; }
 

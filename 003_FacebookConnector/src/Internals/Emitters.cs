@@ -11,7 +11,9 @@ namespace FacebookConnector
 		String,
 		Number,
 		Boolean,
-		Null
+		Null,
+		/// <summary>A value that is JSON text already, written as it reads.</summary>
+		Raw
 	}
 
 	/// <summary>The default value of a type (ajt).</summary>
@@ -35,7 +37,7 @@ namespace FacebookConnector
 
 	/// <summary>
 	/// The steps of a path a nested part is written under: /a/b[1]/c@d reads as element a, the
-	/// second b, c, and attribute d of it.
+	/// second b, c, and attribute d of it (a step without an index has -1).
 	/// </summary>
 	internal static class NestedPath
 	{
@@ -53,7 +55,7 @@ namespace FacebookConnector
 			{
 				if (part.Length == 0) continue;
 				int bracket = part.IndexOf('[');
-				int index = 0;
+				int index = -1;
 				string name = part;
 				if (bracket > 0 && part.EndsWith("]"))
 				{
@@ -69,12 +71,14 @@ namespace FacebookConnector
 	/// <summary>
 	/// Writes a nested part as XML text, the writer's xml format (the name is the writer's): b puts a
 	/// value at a path (an element's text, or an attribute after '@'), x starts over, q whether the
-	/// XML declaration is written; ToString gives the text.
+	/// XML declaration is written, KeepRoot whether the first step's element is written around the
+	/// rest (else only what it holds); ToString gives the text.
 	/// </summary>
-	internal sealed class JsonEmitter
+	internal class JsonEmitter
 	{
 		private XElement root;
 		private bool declaration;
+		protected bool KeepRoot = true;
 
 		public void x() { root = null; }
 		public void q(bool writeDeclaration) { declaration = writeDeclaration; }
@@ -90,13 +94,14 @@ namespace FacebookConnector
 			{
 				XName name = XmlConvert.EncodeLocalName(steps[i].Key);
 				List<XElement> same = new List<XElement>(at.Elements(name));
-				while (same.Count <= steps[i].Value)
+				int index = Math.Max(0, steps[i].Value);
+				while (same.Count <= index)
 				{
 					XElement child = new XElement(name);
 					at.Add(child);
 					same.Add(child);
 				}
-				at = same[steps[i].Value];
+				at = same[index];
 			}
 			if (attribute != null) at.SetAttributeValue(XmlConvert.EncodeLocalName(attribute), value);
 			else at.Value = value ?? "";
@@ -105,7 +110,8 @@ namespace FacebookConnector
 		public override string ToString()
 		{
 			if (root == null) return "";
-			return (declaration ? "<?xml version=\"1.0\" encoding=\"utf-8\"?>" : "") + root.ToString(SaveOptions.DisableFormatting);
+			string text = KeepRoot ? root.ToString(SaveOptions.DisableFormatting) : string.Concat(root.Nodes());
+			return (declaration ? "<?xml version=\"1.0\" encoding=\"utf-8\"?>" : "") + text;
 		}
 
 		private static class XmlConvert
@@ -118,10 +124,13 @@ namespace FacebookConnector
 	/// Writes a nested part as JSON text, the writer's json format (the name is the writer's): c
 	/// puts a value of a kind at a path (a member, or an "@name" member for an attribute; a step
 	/// written with an index becomes an array), j starts over, M whether the text is written without
-	/// spaces (else indented); ToString gives the text.
+	/// spaces (else indented), KeepRoot whether the first step is written as a member around the
+	/// rest (else only its value); ToString gives the text.
 	/// </summary>
-	internal sealed class XmlEmitter
+	internal class XmlEmitter
 	{
+		protected bool KeepRoot = true;
+
 		private sealed class Node
 		{
 			public readonly List<KeyValuePair<string, object>> Members = new List<KeyValuePair<string, object>>();
@@ -153,7 +162,7 @@ namespace FacebookConnector
 			{
 				string name = steps[i].Key;
 				object existing = at.Get(name);
-				if (steps[i].Value > 0 || existing is List<Node>)
+				if (steps[i].Value >= 0 || existing is List<Node>)
 				{
 					List<Node> items = existing as List<Node>;
 					if (items == null)
@@ -162,8 +171,9 @@ namespace FacebookConnector
 						if (existing != null) items.Add((Node)existing);
 						Replace(at, name, items);
 					}
-					while (items.Count <= steps[i].Value) items.Add(new Node());
-					at = items[steps[i].Value];
+					int index = Math.Max(0, steps[i].Value);
+					while (items.Count <= index) items.Add(new Node());
+					at = items[index];
 				}
 				else
 				{
@@ -203,7 +213,13 @@ namespace FacebookConnector
 		public override string ToString()
 		{
 			if (root == null) return "";
-			StringBuilder text = new StringBuilder("{");
+			StringBuilder text = new StringBuilder();
+			if (!KeepRoot)
+			{
+				WriteValue(text, root, 0);
+				return text.ToString();
+			}
+			text.Append('{');
 			Write(text, rootName, root, 1);
 			return text.Append(compact ? "}" : "\n}").ToString();
 		}
@@ -255,6 +271,7 @@ namespace FacebookConnector
 		private static string Scalar(Node node)
 		{
 			if (node.Text == null || node.Kind == SerializerKind.Null) return "null";
+			if (node.Kind == SerializerKind.Raw) return node.Text.Length == 0 ? "null" : node.Text;
 			return node.Kind == SerializerKind.String ? Quote(node.Text) : node.Text;
 		}
 

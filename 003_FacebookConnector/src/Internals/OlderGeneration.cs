@@ -25,6 +25,22 @@ namespace FacebookConnector
 		public ColumnList(int capacity) : base(capacity)
 		{
 		}
+
+		/// <summary>The count (i), the item at an index (i(n)), a walk over the items (k).</summary>
+		public int i()
+		{
+			return Count;
+		}
+
+		public T i(int index)
+		{
+			return this[index];
+		}
+
+		public Cursor<T> k()
+		{
+			return new Cursor<T>(this);
+		}
 	}
 }
 
@@ -56,6 +72,11 @@ namespace FacebookConnector
 		{
 			TValue value;
 			return key != null && TryGetValue(key, out value) ? value : default(TValue);
+		}
+
+		public bool Contains(TKey key)
+		{
+			return key != null && ContainsKey(key);
 		}
 
 		/// <summary>The number of entries (y) and a walk over the keys (i).</summary>

@@ -141,6 +141,12 @@ namespace FacebookConnector
 			this[key] = value;
 		}
 
+		/// <summary>The value of a key given as an object (a key a walk gave).</summary>
+		public object t(object key)
+		{
+			return t(Convert.ToString(key, System.Globalization.CultureInfo.InvariantCulture));
+		}
+
 		public object t(string key)
 		{
 			object value;
@@ -183,12 +189,40 @@ namespace FacebookConnector
 	/// <summary>A text builder: Fg appends, X sets the length.</summary>
 	internal sealed class SqlBuilder
 	{
-		private readonly StringBuilder text = new StringBuilder();
+		private readonly StringBuilder text;
+
+		public SqlBuilder()
+		{
+			text = new StringBuilder();
+		}
+
+		public SqlBuilder(int capacity)
+		{
+			text = new StringBuilder(capacity);
+		}
+
+		public SqlBuilder(string value)
+		{
+			text = new StringBuilder(value);
+		}
 
 		public SqlBuilder Fg(string value)
 		{
 			text.Append(value);
 			return this;
+		}
+
+		/// <summary>Appends a value's text (a number, a character, another builder).</summary>
+		public SqlBuilder Fg(object value)
+		{
+			text.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			return this;
+		}
+
+		/// <summary>The character at an index (R).</summary>
+		public char R(int index)
+		{
+			return text[index];
 		}
 
 		public void X(int length)
