@@ -17,6 +17,11 @@ namespace GoogleSheets {
 		/// <summary>The message of an exception.</summary>
 		public static string A(Exception e) { return e == null ? "" : e.Message; }
 		public static string GetMessage(Exception e) { return A(e); }
+		/// <summary>The code of an error: its own code, 2001 for a cipher text that does not decrypt, else 0.</summary>
+		public static int p(Exception e) {
+			if (e is ApiException2) return ((ApiException2)e).GetCode();
+			return e is System.Security.Cryptography.CryptographicException ? 2001 : 0;
+		}
 	}
 
 	/// <summary>
@@ -62,6 +67,9 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>Undoes a transform (m; Undo).</summary>
+		public static byte[] m(int transform, byte[] data) { return Undo(transform, data); }
+
 		/// <summary>Undoes a transform that can be undone (1 base64, 8 hex).</summary>
 		public static byte[] Undo(int transform, byte[] data) {
 			string text = Encoding.ASCII.GetString(data);
@@ -100,6 +108,7 @@ namespace GoogleSheets {
 
 	/// <summary>A fresh random value as hex text (client nonces).</summary>
 	internal static class BinaryUtil {
+		public static void A(byte[] source, int sourceIndex, byte[] target, int targetIndex, int length) { XmppHashUtil.m(source, sourceIndex, target, targetIndex, length); }
 		public static string F() {
 			byte[] bytes = new byte[16];
 			using (RandomNumberGenerator random = RandomNumberGenerator.Create()) random.GetBytes(bytes);
@@ -144,6 +153,8 @@ namespace GoogleSheets {
 	internal static class XmppHashUtil {
 		public static void p(object syncRoot) { System.Threading.Monitor.PulseAll(syncRoot); }
 		public static void PulseAll(object syncRoot) { p(syncRoot); }
+		/// <summary>Copies bytes (m; BinaryUtil.A is its other name).</summary>
+		public static void m(byte[] source, int sourceIndex, byte[] target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
 		/// <summary>Sets a value in a table.</summary>
 		public static void Put(System.Collections.Hashtable table, object key, object value) { table[key] = value; }
 	}

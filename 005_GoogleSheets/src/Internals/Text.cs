@@ -48,6 +48,47 @@ namespace GoogleSheets {
 		public void AppendChar(char c) { value += c; }
 		public string GetText() { return value; }
 		private char separator = '&';
+
+		/// <summary>
+		/// The crypto component's names: the text also holds bytes, one character a byte (u sets and
+		/// I gives them, n the first so many, m adds one); p empties it; m and j give it in lower or
+		/// upper case, j(text) adds text; z finds text, d and R compare (R without case), g compares
+		/// bytes; F replaces, Nh copies another, Nm cuts or pads to a length, s(format, values) sets it
+		/// from a format whose %s are the values.
+		/// </summary>
+		public void u(byte[] bytes) { value = Latin1(bytes, bytes == null ? 0 : bytes.Length); }
+		public byte[] I() {
+			byte[] bytes = new byte[value.Length];
+			for (int i = 0; i < bytes.Length; i++) bytes[i] = (byte)value[i];
+			return bytes;
+		}
+		public void p() { value = ""; }
+		public void n(byte[] bytes, int length) { value = Latin1(bytes, length); }
+		public void m(byte b) { value += (char)b; }
+		public void m() { value = value.ToLowerInvariant(); }
+		public void j() { value = value.ToUpperInvariant(); }
+		public void j(string text) { value += text; }
+		public int z(string text) { return value.IndexOf(text, StringComparison.Ordinal); }
+		public bool d(string text) { return string.Equals(value, text, StringComparison.Ordinal); }
+		public bool R(string text) { return string.Equals(value, text, StringComparison.OrdinalIgnoreCase); }
+		public bool g(byte[] bytes, int length) { return value == Latin1(bytes, length); }
+		public void F(string oldText, string newText) { value = value.Replace(oldText, newText); }
+		public void Nh(FacebookUrlEncoder other) { value = other.value; }
+		public void Nm(int length) { value = value.Length >= length ? value.Substring(0, length) : value.PadRight(length, '\0'); }
+		public void s(string format, object[] values) {
+			StringBuilder text = new StringBuilder();
+			int next = 0, at;
+			while ((at = format.IndexOf("%s", StringComparison.Ordinal)) >= 0) {
+				text.Append(format, 0, at).Append(next < values.Length ? Convert.ToString(values[next++]) : "");
+				format = format.Substring(at + 2);
+			}
+			value = text.Append(format).ToString();
+		}
+		private static string Latin1(byte[] bytes, int length) {
+			StringBuilder text = new StringBuilder(length);
+			for (int i = 0; i < length; i++) text.Append((char)bytes[i]);
+			return text.ToString();
+		}
 	}
 
 	/// <summary>A string builder for header values: JM appends, O gives the text.</summary>

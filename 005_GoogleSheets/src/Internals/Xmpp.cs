@@ -33,6 +33,13 @@ namespace GoogleSheets {
 		public string GetString() { return value ?? ""; }
 		public bool GetBool() { return BoolParser.g(value); }
 		public int GetInt() { return ErrorContext.YD(value, 0); }
+		/// <summary>The crypto component's names: p IsName, O IsGet, I the text, L the flag, C the number, F the long number.</summary>
+		public bool p(string other) { return IsName(other); }
+		public bool O() { return IsGet(); }
+		public string I() { return GetString(); }
+		public bool L() { return GetBool(); }
+		public int C() { return GetInt(); }
+		public long F() { long number; return long.TryParse(value, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : 0L; }
 	}
 
 	/// <summary>
@@ -326,12 +333,6 @@ namespace GoogleSheets {
 		public override int GetHashCode() { return Jid.BareJid.ToLowerInvariant().GetHashCode(); }
 	}
 
-	/// <summary>An output a file transfer writes to instead of a file.</summary>
-	internal interface IStream {
-		void Write(byte[] data, int offset, int count);
-		void Close();
-	}
-
 	/// <summary>The progress of a file transfer.</summary>
 	internal abstract class TransferBase {
 		public long FileSize;
@@ -371,7 +372,7 @@ namespace GoogleSheets {
 		}
 
 		public void Write(byte[] data) {
-			if (OutputStream != null) OutputStream.Write(data, 0, data.Length);
+			if (OutputStream != null) OutputStream.PS(data, 0, data.Length);
 			else if (file != null) file.Write(data, 0, data.Length);
 			BytesTransferred += data.Length;
 		}
@@ -387,7 +388,7 @@ namespace GoogleSheets {
 		public void Close(object state) {
 			IsOpen = false;
 			if (file != null) { file.Close(); file = null; }
-			if (OutputStream != null) OutputStream.Close();
+			if (OutputStream != null) OutputStream.rZ();
 		}
 
 		public void Abort(object state) {
@@ -487,7 +488,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>Shared values of the protocol components: the empty byte array an event gives when the data went elsewhere.</summary>
-	internal class ApiClientBase {
+	internal partial class ApiClientBase {
 		public static readonly byte[] EmptyBytes = new byte[0];
 	}
 }
