@@ -26,12 +26,6 @@ namespace ODataProvider
 			}
 		}
 
-		/// <summary>Binds the table the statement names.</summary>
-		protected internal void Z()
-		{
-			base.EM();
-		}
-
 		/// <summary>Whether the rows come from a SELECT on another table.</summary>
 		protected internal bool ER()
 		{
@@ -112,7 +106,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>The result of a statement that gives no rows: only its count of changed rows.</summary>
-	internal sealed class ResultSetOperation : IResultSet
+	internal class ResultSetOperation : IResultSet
 	{
 		private readonly int rowsAffected;
 

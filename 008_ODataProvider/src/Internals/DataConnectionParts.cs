@@ -85,6 +85,40 @@ namespace ODataProvider
 		{
 			throw ErrorFactory2.e("ScriptException", "The schema script {0} cannot be run: the script runtime is not available.", ticket.Path);
 		}
+
+		/// <summary>The kind of the connection's internal procedure scripts (NAME.mirorel).</summary>
+		public const int J = 1;
+
+		/// <summary>The script of that name and kind in the connection's Location, or null.</summary>
+		public ExecutionTicket m(string scriptName, int kind) { return m(scriptName); }
+
+		/// <summary>The arguments a script runs with: the request's inputs, its rows handed to the owner.</summary>
+		public CommandArguments c(QueryRequest request, ScriptSource owner)
+		{
+			BuilderState inputs = new BuilderState();
+			foreach (System.Collections.Generic.KeyValuePair<string, object> input in request.Inputs) inputs.AI(input.Key, input.Value as string);
+			return new CommandArguments(inputs);
+		}
+
+		/// <summary>Runs the script with the arguments; refused, as G.</summary>
+		public void e(CommandArguments args, ExecutionTicket ticket) { G(ticket); }
+	}
+
+	/// <summary>A request to run a script: its name and inputs.</summary>
+	internal sealed class QueryRequest
+	{
+		public readonly string Name;
+		public readonly NameValueStore Inputs;
+
+		private QueryRequest(string name, NameValueStore inputs) { Name = name; Inputs = inputs; }
+
+		public static QueryRequest l(string name, NameValueStore inputs) { return new QueryRequest(name, inputs ?? new NameValueStore()); }
+	}
+
+	/// <summary>The result of an internal procedure run: no rows.</summary>
+	internal sealed class bz : ResultSetOperation
+	{
+		public bz() : base(0) { }
 	}
 
 	/// <summary>A schema script found to run.</summary>

@@ -85,6 +85,21 @@ namespace ODataProvider
 			string name = marker.GetParameterName();
 			return name != null && parameters.ContainsKey(name) ? parameters.Get(name) : null;
 		}
+
+		/// <summary>The parameter of that name, or null.</summary>
+		public static EvdeFen.Sql.QueryParameter u(EvdeFen.Sql.QueryParameterCollection parameters, string name)
+		{
+			return parameters != null && name != null && parameters.ContainsKey(name) ? parameters.Get(name) : null;
+		}
+
+		/// <summary>Writes the date and time values of the parameters as text in the source datetime format.</summary>
+		public static void b(EvdeFen.Sql.SqlParser statement, EvdeFen.Sql.QueryParameterCollection parameters, string dateTimeFormat)
+		{
+			if (parameters == null || StringHelper.GD(dateTimeFormat)) return;
+			foreach (EvdeFen.Sql.QueryParameter parameter in parameters)
+				if (parameter.GetOriginalValue() is System.DateTime)
+					parameter.SetValue(((System.DateTime)parameter.GetOriginalValue()).ToString(dateTimeFormat, System.Globalization.CultureInfo.InvariantCulture));
+		}
 	}
 }
 

@@ -104,6 +104,12 @@ namespace ODataProvider
 		/// <summary>Compile: on a read-only connection (the Readonly setting) only queries run; procedures check it themselves.</summary>
 		protected internal virtual void ValidateProvider()
 		{
+			Ey();
+		}
+
+		/// <summary>The checks of the provider every statement passes.</summary>
+		protected internal void Ey()
+		{
 			if (azl == null) throw ErrorFactory2.Create("EvdeFenStatement", "The statement has no connection.");
 			if (azl.GetBoolProperty("readonly", false) && !azl.GetQueryPassthrough() && t != null && t.GetStatement() != null
 				&& !(t.GetStatement() is SqlQueryStatement) && t.GetStatementType() != StatementType.EXEC)
@@ -120,13 +126,27 @@ namespace ODataProvider
 		/// <summary>BindTable: the table the statement names.</summary>
 		protected internal virtual void EM()
 		{
+			Z();
+		}
+
+		/// <summary>Binds the table the statement names.</summary>
+		protected internal void Z()
+		{
 			SqlStatement parsed = t == null ? null : t.GetStatement();
 			if (parsed != null && parsed.GetTable() != null) E = parsed.GetTable();
 		}
 
+		/// <summary>The command behavior.</summary>
+		public int GetBehavior() { return Q; }
+
 		protected internal virtual void OnStart() { }
 
 		protected internal virtual IResultSet ApplyResult(IResultSet result) { return result; }
+
+		/// <summary>The count of rows the last run changed (its result's).</summary>
+		public virtual int GetAffectedRows() { return Et(); }
+
+		protected internal int Et() { return lastResult == null ? -1 : lastResult.GetRowsAffected(); }
 
 		/// <summary>GetResultSet: the statement's own step by its kind, else the data access chain.</summary>
 		protected internal virtual IResultSet EB()
@@ -214,6 +234,7 @@ namespace ODataProvider
 				case StatementType.XML: return new UpdategramExecutor();
 				case StatementType.KILL: return new KillStatementOperation();
 				case StatementType.RESET: return new ResetStatementOperation();
+				case StatementType.EXEC: return new ExecProcedureCommand();
 			}
 			return new StatementExecutor();
 		}

@@ -19,7 +19,7 @@ namespace ODataProvider
         /// the column names with "@" removed, and then applies the base validation to that
         /// collection.
         /// </summary>
-        protected internal override void ValidateParameters()
+        protected internal override void Eo()
         {
             this.Z();
             QueryParameterCollection parameters = new QueryParameterCollection();
@@ -71,7 +71,7 @@ namespace ODataProvider
                 parameters.Add(parameter2);
             }
             this.w = parameters;
-            base.ValidateParameters();
+            base.Eo();
         }
     }
 }

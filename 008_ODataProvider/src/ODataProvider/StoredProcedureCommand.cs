@@ -15,7 +15,7 @@ namespace ODataProvider
         /// Mode 0 runs the local procedure handler. Otherwise a prepared query is used when there
         /// is one, and a new query is built from the parsed statement when there is not.
         /// </summary>
-        protected internal override IResultSet ExecuteInternal()
+        protected internal override IResultSet EB()
         {
             if (0 == this.GetExecutionMode())
             {
@@ -101,10 +101,10 @@ namespace ODataProvider
             return this.executionMode;
         }
 
-        protected internal override void CheckExecutable()
+        protected internal override void ValidateProvider()
         {
             base.Ey();
-            if (this.r && base.azl.IsProviderCapability(ProviderCapability.EXECUTE))
+            if (this.r && !base.azl.IsProviderCapability(ProviderCapability.EXECUTE))
             {
                 object[] args = new object[] { "EXECUTE" };
                 throw ErrorFactory2.e("SpStatement", "The provider does not allow the {0} operation.", args);
@@ -119,7 +119,7 @@ namespace ODataProvider
         /// When ValidateStoredProcedureParameters is on, the procedure must exist and every
         /// parameter name must exist in its metadata.
         /// </summary>
-        protected internal override void ValidateParameters()
+        protected internal override void Eo()
         {
             SqlTable table = this.GetProcedureTable();
             bool validate = base.azl.GetBoolProperty("ValidateStoredProcedureParameters", false);
