@@ -30,6 +30,7 @@ namespace GoogleSheets {
 		public void re(byte[] data) { Write(data); }
 		public void PS(byte[] data, int offset, int length) { WriteRange(data, offset, length); }
 		public void rZ() { Close(); }
+		public void Gc() { Flush(); }
 		public override void WriteRange(byte[] data, int offset, int length) { throw new IOException("The stream cannot be written."); }
 	}
 
@@ -148,8 +149,15 @@ namespace GoogleSheets {
 		public static bool S;
 		public static readonly byte[] Y = new byte[0];
 
+		/// <summary>The component's encodings, and the lock its work is done under.</summary>
+		protected internal readonly CharsetCodec U = new CharsetCodec();
+		protected internal readonly object dny = new object();
+
 		public ApiClientBase() { }
 		public ApiClientBase(object owner) { }
+
+		/// <summary>The length of a text (0 for none).</summary>
+		protected internal int A(string text) { return text == null ? 0 : text.Length; }
 
 		protected internal virtual string ApplySetting(RequestArguments args) {
 			if (args.p("UseFIPSCompliantAPI")) {

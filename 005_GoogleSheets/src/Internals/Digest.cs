@@ -67,6 +67,11 @@ namespace GoogleSheets {
 			}
 		}
 
+		/// <summary>Whether an encoding of that name is known.</summary>
+		public static bool RV(string name) {
+			try { Encoding.GetEncoding(name); return true; } catch (ArgumentException) { return false; }
+		}
+
 		/// <summary>Undoes a transform (m; Undo).</summary>
 		public static byte[] m(int transform, byte[] data) { return Undo(transform, data); }
 
@@ -153,6 +158,9 @@ namespace GoogleSheets {
 	internal static class XmppHashUtil {
 		public static void p(object syncRoot) { System.Threading.Monitor.PulseAll(syncRoot); }
 		public static void PulseAll(object syncRoot) { p(syncRoot); }
+		/// <summary>A reader of a component stream's text in an encoding.</summary>
+		public static System.IO.TextReader n(IStream stream, Encoding encoding) { return new System.IO.StreamReader(new ComponentStream(stream), encoding); }
+
 		/// <summary>Copies bytes (m; BinaryUtil.A is its other name).</summary>
 		public static void m(byte[] source, int sourceIndex, byte[] target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
 		/// <summary>Sets a value in a table.</summary>

@@ -93,10 +93,21 @@ namespace GoogleSheets {
 }
 
 namespace GoogleSheets {
-	/// <summary>The base of a set of level constants that a subclass assigns (LevelConstants).</summary>
-	internal abstract class LevelConstantsBase {
+	/// <summary>
+	/// The base of the JSON component (StructuredWriter) and of the level constants a subclass
+	/// assigns (LevelConstants): the component's options go to GetOptionValue, its messages to
+	/// OnMessage.
+	/// </summary>
+	internal abstract class LevelConstantsBase : ApiClientBase {
 		protected static int c;
 		protected static int d;
 		protected static int u;
+
+		protected LevelConstantsBase() { }
+		protected LevelConstantsBase(object context) : base(context) { }
+
+		protected internal virtual string GetOptionValue(RequestArguments args) { return ApplySetting(args); }
+		public virtual void Dispose(bool disposing) { }
+		public virtual void OnMessage(int code, string message) { ReportMessage(code, message); }
 	}
 }

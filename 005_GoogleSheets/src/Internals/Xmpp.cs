@@ -14,6 +14,12 @@ namespace GoogleSheets {
 		public void SetOutputEncoding(string name) { output = Encoding.GetEncoding(name); }
 		public string GetString(byte[] data) { return input.GetString(data); }
 		public byte[] GetBytes(string text) { return output.GetBytes(text); }
+		/// <summary>The component base's names (ApiClientBase.U): u sets both encodings, p the input's, q the output's; E gives the input encoding, g the output's name.</summary>
+		public void u(string name) { SetInputEncoding(name); SetOutputEncoding(name); }
+		public void p(string name) { SetInputEncoding(name); }
+		public void q(string name) { SetOutputEncoding(name); }
+		public Encoding E() { return input; }
+		public string g() { return output.WebName; }
 	}
 
 	/// <summary>A configuration setting given as name=value (or asked for by name): IsName, IsGet and the value read as text, flag or number.</summary>
@@ -37,6 +43,7 @@ namespace GoogleSheets {
 		public bool p(string other) { return IsName(other); }
 		public bool O() { return IsGet(); }
 		public string I() { return GetString(); }
+		public string q() { return GetString(); }
 		public bool L() { return GetBool(); }
 		public int C() { return GetInt(); }
 		public long F() { long number; return long.TryParse(value, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : 0L; }
