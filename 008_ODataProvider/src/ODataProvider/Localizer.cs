@@ -72,5 +72,8 @@ namespace ODataProvider
 
 		/// <summary>The description.</summary>
 		public string GetDescription() { return this.Message; }
+
+		/// <summary>The error this one was raised over, or null.</summary>
+		public Exception GetDetails() { return this.InnerException; }
 	}
 }
