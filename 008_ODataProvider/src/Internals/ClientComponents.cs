@@ -142,6 +142,9 @@ namespace ODataProvider
 		// token, the CAML query, and the listing (GetListItems).
 		public string setOptionalConnectionSetting(string setting) { return this.Pe(setting); }
 		public void setListName(string list) { this.X(list); }
+		public void setUserName(string user) { this.PR(user); }
+		public void setUrl(string url) { this.Pg(url); }
+		public void setPassword(string password) { this.Pt(password); }
 		public void setItemMarker(string marker) { this.client.SetNextPageToken(marker ?? ""); }
 		public void setFilter(string query) { this.client.SetQuery(query ?? ""); }
 		public void listItems() { Run(this.client.GetListItems); }

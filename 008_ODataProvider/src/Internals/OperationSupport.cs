@@ -42,6 +42,8 @@ namespace ODataProvider
 		public static string toText(string value) { return value ?? ""; }
 		public static int toInt(string value) { return GR(value); }
 		public static string format(string text, string[] values) { return Uo(text, values); }
+		public static bool toBoolean(string value, bool defaultValue) { return sh(value, defaultValue); }
+		public static string valueOf(string value) { return value; }
 
 		/// <summary>
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked

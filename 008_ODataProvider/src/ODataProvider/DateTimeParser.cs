@@ -30,6 +30,10 @@ namespace ODataProvider
 		/// <summary>The value.</summary>
 		public DateTime GetValue() { return this.value; }
 
+		// The names the online cookie operation (SharePointCookieActivity) calls: a UTC date and time read, and its milliseconds since 1970.
+		public static DateTimeParser parse(string text) { return N(text, false, true); }
+		public long getTime() { return (long)(this.value.ToUniversalTime() - new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds; }
+
 		/// <summary>Reads the text in the format given (Java-style quoted literals allowed).</summary>
 		public static DateTimeParser xv(string text, string format)
 		{
