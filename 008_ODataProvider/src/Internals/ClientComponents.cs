@@ -142,6 +142,10 @@ namespace ODataProvider
 		// token, the CAML query, and the listing (GetListItems).
 		public string setOptionalConnectionSetting(string setting) { return this.Pe(setting); }
 		public void setListName(string list) { this.X(list); }
+		/// <summary>The local file a download writes.</summary>
+		public void Z(string localFile) { this.client.SetLocalFileName(localFile ?? ""); }
+		/// <summary>Downloads the file (its URL or server path) into the local file.</summary>
+		public void Py(string remoteFile) { Run(() => this.client.DownloadFile(remoteFile)); }
 		public void setUserName(string user) { this.PR(user); }
 		public void setUrl(string url) { this.Pg(url); }
 		public void setPassword(string password) { this.Pt(password); }

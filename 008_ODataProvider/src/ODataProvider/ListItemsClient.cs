@@ -53,6 +53,24 @@ namespace ODataProvider
 		{
 			localFile.W(aa);
 		}
+		/// <summary>Downloads the file (its URL, or its path on the site's server) into the local file.</summary>
+		public override void DownloadFile(string remoteName)
+		{
+			if (localFile.Y() == 0)
+			{
+				throw new DirectoryException(908, "The local filename you provided is invalid.");
+			}
+			string url = remoteName;
+			if (!remoteName.StartsWith("http", StringComparison.OrdinalIgnoreCase))
+			{
+				Uri site = new Uri(SiteUrl.l());
+				url = site.GetLeftPart(UriPartial.Authority) + (remoteName.StartsWith("/") ? "" : "/") + remoteName;
+			}
+			this.EnsureFormCookies();
+			this.EnsureSpOnlineCookies();
+			this.Get(url);
+			System.IO.File.WriteAllBytes(localFile.l(), this.Im());
+		}
 		public void Reset2()
 		{
 			localFile.W("");
