@@ -928,6 +928,13 @@ namespace ODataProvider
 			return text;
 		}
 
+		/// <summary>Holds the first count bytes instead of its content.</summary>
+		public static void X(this ByteBuffer buffer, byte[] bytes, int count)
+		{
+			buffer.X();
+			for (int k = 0; k < count; k++) buffer.d(bytes[k]);
+		}
+
 		/// <summary>The index of the character at or after the start in the buffer's text, or -1.</summary>
 		public static int kk(this ByteBuffer buffer, char c, int start) { return buffer.l().IndexOf(c, start); }
 

@@ -57,6 +57,30 @@ namespace ODataProvider
 		}
 
 		/// <summary>A copy of count bytes from offset.</summary>
+		/// <summary>Bytes as ASCII text.</summary>
+		public static string Jb(byte[] bytes) { return bytes == null ? "" : Encoding.ASCII.GetString(bytes); }
+
+		/// <summary>The part of the bytes encoded (8: hex, upper or lower case), as ASCII bytes.</summary>
+		public static byte[] s(int encoding, byte[] bytes, int offset, int count, bool upperCase)
+		{
+			if (encoding != 8) throw new DirectoryException(101, "Unsupported encoding " + encoding + ".");
+			string hex = BitConverter.ToString(bytes, offset, count).Replace("-", "");
+			return Encoding.ASCII.GetBytes(upperCase ? hex : hex.ToLowerInvariant());
+		}
+
+		/// <summary>The count bytes from the offset encoded (8: hex), as ASCII bytes.</summary>
+		public static byte[] b(int encoding, byte[] bytes, int count, int offset) { return s(encoding, bytes, offset, count, true); }
+
+		/// <summary>Encoded ASCII bytes decoded (8: hex).</summary>
+		public static byte[] IB(int encoding, byte[] encoded)
+		{
+			if (encoding != 8) throw new DirectoryException(101, "Unsupported encoding " + encoding + ".");
+			string hex = Encoding.ASCII.GetString(encoded);
+			byte[] result = new byte[hex.Length / 2];
+			for (int i = 0; i < result.Length; i++) result[i] = Convert.ToByte(hex.Substring(i * 2, 2), 16);
+			return result;
+		}
+
 		public static byte[] a(byte[] bytes, int offset, int count)
 		{
 			byte[] result = new byte[count];

@@ -15,6 +15,9 @@ namespace ODataProvider
 			this.code = code;
 		}
 
+		/// <summary>The message of the error.</summary>
+		public static string P(Exception error) { return error == null ? "" : error.Message; }
+
 		public DirectoryException(string message) : base(message)
 		{
 			this.code = -1;

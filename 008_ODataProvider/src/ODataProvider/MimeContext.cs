@@ -54,8 +54,19 @@ namespace ODataProvider
 		/// <summary>The text encoding.</summary>
 		public Encoding GetTextEncoding() { return this.encoding; }
 
-		/// <summary>Reads or writes a setting by name; the base knows none and answers "".</summary>
-		protected internal virtual string GetOption(IParameterSource setting) { return ""; }
+		/// <summary>Whether the components use only FIPS-compliant algorithms (the UseFIPSCompliantAPI setting, for every component).</summary>
+		protected internal static bool dxd;
+
+		/// <summary>Reads or writes a setting by name: UseFIPSCompliantAPI; others answer "".</summary>
+		protected internal virtual string GetOption(IParameterSource setting)
+		{
+			if (setting.r("UseFIPSCompliantAPI"))
+			{
+				if (setting.m()) return dxd + "";
+				dxd = setting.s();
+			}
+			return "";
+		}
 
 		/// <summary>Reads or writes a setting given as "Name" or "Name=value".</summary>
 		public string Config(string setting) { return this.GetOption(new IParameterSource(setting)); }

@@ -116,7 +116,7 @@ namespace ODataProvider
 			return result;
 		}
 
-		protected internal override string GetSetting(IParameterSource jma)
+		protected internal override string GetOption(IParameterSource jma)
 		{
 			if (jma.r("UseOAEP"))
 			{
@@ -194,12 +194,12 @@ namespace ODataProvider
 				{
 					if (jma.m())
 					{
-						return base.GetSetting(jma);
+						return base.GetOption(jma);
 					}
 					var flag2 = MimeContext.dxd != jma.s();
 					if (flag2)
 					{
-						base.GetSetting(jma);
+						base.GetOption(jma);
 						// The cipher is rebuilt with the current keySize whenever the FIPS setting
 						// changes. Any loaded key is lost, but Sign loads the key again each time.
 						cipher = new RsaCipher(CryptoHelpers.CreateAsymmetric("rsa"), keySize);
@@ -231,7 +231,7 @@ namespace ODataProvider
 				}
 				else
 				{
-					return base.GetSetting(jma);
+					return base.GetOption(jma);
 				}
 			}
 			return "";
@@ -534,7 +534,7 @@ namespace ODataProvider
 			NotifyProgress(processedLength, num2);
 		}
 
-		public override void ReportMessage(int num, string str)
+		public override void ReportError(int num, string str)
 		{
 			var flag = progress != null;
 			if (flag)

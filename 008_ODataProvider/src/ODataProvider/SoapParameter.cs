@@ -129,6 +129,13 @@ namespace ODataProvider
 		/// <summary>The number of bytes held.</summary>
 		public int yz() { return this.data.Count; }
 
+		/// <summary>Holds the bytes instead of its content.</summary>
+		public void Y(byte[] bytes)
+		{
+			this.data.Clear();
+			this.a(bytes);
+		}
+
 		/// <summary>Takes count bytes from the start.</summary>
 		public byte[] Y(int count)
 		{
