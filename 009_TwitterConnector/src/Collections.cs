@@ -9,7 +9,7 @@ namespace Twitter.Connector
     /// Ordered string-keyed map of the part: request parameters, filters, column maps. Keys keep
     /// the order in which they were first added.
     /// </summary>
-    internal class ItemBag
+    internal partial class ItemBag
     {
         private readonly List<string> keys = new List<string>();
         private readonly Dictionary<string, object> values = new Dictionary<string, object>();
@@ -102,7 +102,7 @@ namespace Twitter.Connector
     /// <summary>
     /// List of objects: G is the count, h the item at an index.
     /// </summary>
-    internal class ItemList
+    internal partial class ItemList
     {
         private readonly List<object> items;
 
@@ -220,7 +220,7 @@ namespace Twitter.Connector
     /// <summary>
     /// Typed list of names: Add, M (item at index) and l (count).
     /// </summary>
-    internal class StringCollection<T>
+    internal partial class StringCollection<T>
     {
         private readonly List<T> items = new List<T>();
 
@@ -289,7 +289,7 @@ namespace Twitter.Connector
     /// <summary>
     /// String builder of the part: Ft and Append add text, AppendLine adds a line, q is the length.
     /// </summary>
-    internal class TextBuilder
+    internal partial class TextBuilder
     {
         private readonly StringBuilder sb = new StringBuilder();
 

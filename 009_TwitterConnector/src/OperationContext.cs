@@ -141,6 +141,38 @@ namespace Twitter.Connector
         private readonly List<ExecutionContext2> rows = new List<ExecutionContext2>();
         private ExecutionContext2 output = new RecordAdapter();
 
+        /// <summary>The context of a script: its input item, its rows handed to the script's callback.</summary>
+        public ContextWrapper(ExecutionContext context)
+            : this(ToRecord(context.GetInput()), new CallbackReceiver(context))
+        {
+        }
+
+        private static ExecutionContext2 ToRecord(Item item)
+        {
+            ExecutionContext2 record = item as ExecutionContext2;
+            if (record == null && item != null)
+            {
+                record = new RecordAdapter();
+                record.X(item.i());
+            }
+            return record;
+        }
+
+        private sealed class CallbackReceiver : IRowReceiver
+        {
+            private readonly ExecutionContext context;
+
+            public CallbackReceiver(ExecutionContext context)
+            {
+                this.context = context;
+            }
+
+            public void ReceiveRow(ExecutionContext2 row)
+            {
+                context.InvokeCallback(row);
+            }
+        }
+
         public ContextWrapper(ExecutionContext2 input, IRowReceiver receiver)
             : this(input, new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase), receiver)
         {

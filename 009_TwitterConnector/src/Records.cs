@@ -22,7 +22,7 @@ namespace Twitter.Connector
     /// A record: an ordered list of named values, where one name may occur several times (a
     /// multi-valued input such as aggregatexpaths). Names compare without regard to case.
     /// </summary>
-    internal class Item
+    internal partial class Item
     {
         protected readonly List<ItemAttribute> attributes = new List<ItemAttribute>();
 

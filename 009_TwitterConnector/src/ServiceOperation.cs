@@ -2,7 +2,7 @@ using System;
 
 namespace Twitter.Connector
 {
-	internal sealed class ServiceOperation : ServiceBase
+	internal sealed partial class ServiceOperation : ServiceBase
 	{
 		public ServiceOperation(string protocol, string name)
 		{

@@ -49,6 +49,12 @@ namespace Twitter.Connector
         {
             return (long)DateTime.Now.TimeOfDay.TotalMilliseconds;
         }
+
+        /// <summary>Copies length items of one array into another.</summary>
+        public static void J(Array source, int sourceIndex, Array target, int targetIndex, int length)
+        {
+            Array.Copy(source, sourceIndex, target, targetIndex, length);
+        }
     }
 
     /// <summary>

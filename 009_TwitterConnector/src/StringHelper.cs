@@ -121,6 +121,10 @@ namespace Twitter.Connector
 
         /// <summary>UTF-8 text to bytes and back.</summary>
         public static byte[] KK(string s) { return Encoding.UTF8.GetBytes(s ?? ""); }
+        /// <summary>The bytes held by a blob.</summary>
+        public static byte[] V(BinaryBlob blob) { return blob.ToArray(); }
+        /// <summary>A number written as text, 0 when it is none.</summary>
+        public static int Ra(string s) { return Pm(s, 0); }
         public static string KM(byte[] b) { return b == null ? null : Encoding.UTF8.GetString(b); }
 
         /// <summary>A token that differs from call to call.</summary>
@@ -161,6 +165,11 @@ namespace Twitter.Connector
     /// </summary>
     internal static class StringHelper2
     {
+        /// <summary>The parts of s between the separators.</summary>
+        public static string[] E(string s, string separator) { return StringHelper.et(s, separator); }
+        /// <summary>The text of a builder from start on.</summary>
+        public static string X(TextBuilder s, int start) { return X(s.ToString(), start); }
+
         /// <summary>The characters from start up to, not including, end.</summary>
         public static string N(string s, int start, int end)
         {

@@ -1,0 +1,321 @@
+// Stand-in for the script server runtime that isn't in the first commit: the keyword (directive)
+// side the info keyword (InfoElement) and its operation description (ServiceOperation) are built
+// on: a keyword's definition as read from a script (its attributes and child elements), the
+// keyword's names, the reader of an info block's markup and the writers that describe a keyword.
+using System;
+using System.Text;
+using System.Text.RegularExpressions;
+
+namespace Twitter.Connector
+{
+    /// <summary>A keyword of a script.</summary>
+    internal class Directive
+    {
+    }
+
+    /// <summary>A keyword's name and its names under the mirorel, api and arc prefixes.</summary>
+    internal sealed class DirectiveDescriptor
+    {
+        private readonly string name;
+        private readonly string[] qualified;
+        private readonly string[] aliases;
+
+        public DirectiveDescriptor(string name, string mirorelName, string apiName, string arcName, string[] aliases)
+        {
+            this.name = name;
+            qualified = new string[] { mirorelName, apiName, arcName };
+            this.aliases = aliases;
+        }
+
+        /// <summary>The keyword's name as the definition writes it (with its prefix).</summary>
+        public string J(ItemDefinition definition)
+        {
+            return definition.Name ?? qualified[0];
+        }
+
+        /// <summary>The keyword's name under the prefix of the given name (mirorel without one).</summary>
+        public string K(string protocol)
+        {
+            return o(protocol, name);
+        }
+
+        /// <summary>A keyword's name under the prefix of another qualified name.</summary>
+        public static string o(string qualifiedName, string keyword)
+        {
+            int colon = (qualifiedName ?? "").IndexOf(':');
+            string prefix = colon > 0 ? qualifiedName.Substring(0, colon) : "mirorel";
+            return prefix + ":" + keyword;
+        }
+    }
+
+    /// <summary>A keyword refused at its definition.</summary>
+    internal sealed class DirectiveException : ConnectorException
+    {
+        internal readonly ItemDefinition Definition;
+
+        public DirectiveException(string keyword, string message, ItemDefinition definition)
+            : base(keyword, message)
+        {
+            Definition = definition;
+        }
+    }
+
+    /// <summary>One attribute of a keyword: its prefix (B), name (V) and value (C).</summary>
+    internal sealed class AttributeNode
+    {
+        private readonly string prefix;
+        private readonly string name;
+        private readonly string value;
+
+        public AttributeNode(string prefix, string name, string value)
+        {
+            this.prefix = prefix ?? "";
+            this.name = name;
+            this.value = value;
+        }
+
+        public string B()
+        {
+            return prefix;
+        }
+
+        public string V()
+        {
+            return name;
+        }
+
+        public string C()
+        {
+            return value;
+        }
+    }
+
+    /// <summary>The script a definition was read from (cdl: its path).</summary>
+    internal sealed class ScriptSource
+    {
+        internal string cdl;
+
+        public ScriptSource(string path)
+        {
+            cdl = path;
+        }
+    }
+
+    /// <summary>
+    /// A keyword as read from a script: its name, attributes (W), child definitions (FH), the
+    /// element it wraps (e), the script it is in (i) and the phase it runs in (P).
+    /// </summary>
+    internal sealed class ItemDefinition
+    {
+        internal string Name;
+        internal ItemList W = new ItemList();
+        internal ItemList Children = new ItemList();
+        internal object e;
+        internal ScriptSource i = new ScriptSource(null);
+        internal int P;
+
+        public ItemList FH()
+        {
+            return Children;
+        }
+
+        /// <summary>The attributes to load.</summary>
+        public ItemList FF()
+        {
+            return W;
+        }
+    }
+
+    /// <summary>Checks a keyword's attributes: each is a named attribute.</summary>
+    internal static class ItemLoader
+    {
+        public static void G(ItemList attributes)
+        {
+            for (int n = 0; n < attributes.G(); n++)
+            {
+                AttributeNode attribute = attributes.h(n) as AttributeNode;
+                if (attribute == null || Helpers.X(attribute.V()))
+                    throw new ConnectorException("mirorel:attribute", "A keyword attribute has no name.");
+            }
+        }
+    }
+
+    /// <summary>A markup element inside a keyword (an info block's input or attr); o writes it back as markup.</summary>
+    internal sealed class ItemWrapper
+    {
+        internal string Name;
+        internal ItemList Attributes = new ItemList();
+        /// <summary>Written as part of an info block.</summary>
+        internal bool g;
+
+        public static string o(ItemWrapper wrapper, ExecutionContext context)
+        {
+            StringBuilder text = new StringBuilder();
+            text.Append('<').Append(wrapper.Name);
+            for (int n = 0; n < wrapper.Attributes.G(); n++)
+            {
+                AttributeNode attribute = (AttributeNode)wrapper.Attributes.h(n);
+                text.Append(' ');
+                if (attribute.B().Length > 0)
+                    text.Append(attribute.B()).Append(':');
+                text.Append(attribute.V()).Append("=\"").Append(Helpers.o(attribute.C())).Append('"');
+            }
+            return text.Append("/>").ToString();
+        }
+    }
+
+    /// <summary>What the info block reader hands each element to.</summary>
+    internal interface ServiceBase
+    {
+        void ReadMetaElements(string prefix, string element, string text, bool closed);
+        void OnErrorText(string text);
+    }
+
+    /// <summary>
+    /// Reads an info block's markup (&lt;api:info ...&gt;&lt;input .../&gt;&lt;attr .../&gt;&lt;/api:info&gt;):
+    /// each element becomes the current definition (cda) with its attributes, and is handed to the
+    /// handler by its local name.
+    /// </summary>
+    internal sealed class InfoParser
+    {
+        private static readonly Regex Tag = new Regex("<(/?)([\\w:.\\-]+)((?:\\s+[\\w:.\\-#@*]+\\s*=\\s*(?:\"[^\"]*\"|'[^']*'))*)\\s*(/?)>", RegexOptions.Singleline);
+        private static readonly Regex Attribute = new Regex("([\\w:.\\-#@*]+)\\s*=\\s*(?:\"([^\"]*)\"|'([^']*)')", RegexOptions.Singleline);
+        private readonly ServiceBase handler;
+        private readonly ServiceBase listener;
+        private bool metaOnly;
+        /// <summary>The definition of the element being read.</summary>
+        internal ItemDefinition cda;
+
+        public InfoParser(ServiceBase handler, ServiceBase listener)
+        {
+            this.handler = handler;
+            this.listener = listener;
+        }
+
+        /// <summary>Reads only the info block's elements (no script around them).</summary>
+        public void h(bool metaOnly)
+        {
+            this.metaOnly = metaOnly;
+        }
+
+        public void l(string script)
+        {
+            foreach (Match m in Tag.Matches(script))
+            {
+                if (m.Groups[1].Value == "/")
+                    continue;
+                string qualified = m.Groups[2].Value;
+                int colon = qualified.IndexOf(':');
+                string prefix = colon > 0 ? qualified.Substring(0, colon) : "";
+                string local = colon > 0 ? qualified.Substring(colon + 1) : qualified;
+                cda = new ItemDefinition();
+                cda.Name = qualified;
+                foreach (Match a in Attribute.Matches(m.Groups[3].Value))
+                {
+                    string name = a.Groups[1].Value;
+                    int c = name.IndexOf(':');
+                    string value = System.Net.WebUtility.HtmlDecode(a.Groups[2].Success ? a.Groups[2].Value : a.Groups[3].Value);
+                    cda.W.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
+                }
+                if (local == "info" || local == "input" || local == "attr" || local == "output" || !metaOnly)
+                    handler.ReadMetaElements(prefix, local, "", m.Groups[4].Value == "/");
+            }
+        }
+    }
+
+    /// <summary>
+    /// An input, output or data attribute of an operation as its info block describes it: name (f),
+    /// alias (K), type (A), description (L), allowed values (B), default (J), required (j), source (t),
+    /// style (V), group (H), other (q), column size (O), precision (N), scale (S), properties (G),
+    /// references (y), relationships (p), key (ble), read-only (blf), normalized (blg), nullable
+    /// (blh), validate (U: -1 unset, 0, 1) and attributes of other namespaces (u).
+    /// </summary>
+    internal sealed class OperationArgument
+    {
+        internal string f;
+        internal string K;
+        internal string A;
+        internal string L;
+        internal ItemList B;
+        internal string J;
+        internal bool j;
+        internal string t;
+        internal string V;
+        internal string H;
+        internal string q;
+        internal string O;
+        internal string N;
+        internal string S;
+        internal string G;
+        internal string y;
+        internal string p;
+        internal bool ble;
+        internal bool blf;
+        internal bool blg;
+        internal bool blh;
+        internal int U = -1;
+        internal ItemBag u = new ItemBag();
+    }
+
+    /// <summary>Where a keyword writes its name (U).</summary>
+    internal class OutputWriter
+    {
+        protected readonly TextBuilder text = new TextBuilder();
+
+        public void U(string name)
+        {
+            text.Ft(name);
+        }
+
+        public override string ToString()
+        {
+            return text.ToString();
+        }
+    }
+
+    /// <summary>Where a keyword describes what it does when it runs: its definition (S), lines (J), line ends (C).</summary>
+    internal class ExecutionWriter : OutputWriter
+    {
+        public ExecutionWriter S(ItemDefinition definition)
+        {
+            text.Ft("<").Ft(definition.Name ?? "");
+            for (int n = 0; n < definition.W.G(); n++)
+            {
+                AttributeNode attribute = (AttributeNode)definition.W.h(n);
+                text.Ft(" ").Ft(attribute.V()).Ft("=\"").Ft(attribute.C()).Ft("\"");
+            }
+            text.Ft(">");
+            return this;
+        }
+
+        public ExecutionWriter J(string line)
+        {
+            text.Ft(line);
+            return this;
+        }
+
+        public ExecutionWriter C()
+        {
+            text.Ft("\n");
+            return this;
+        }
+    }
+
+    /// <summary>The WSDL of an operation: the script server's WSDL generator is not in the first commit.</summary>
+    internal sealed class WsdlGenerator
+    {
+        public string i(ServiceOperation operation, Item input)
+        {
+            throw new NotSupportedException("The WSDL of an operation is written by the script server's WSDL generator, which is not part of this provider.");
+        }
+    }
+
+    internal sealed partial class ServiceOperation
+    {
+        /// <summary>The operation's outputs, as the feed writers read them.</summary>
+        internal ItemList bqx
+        {
+            get { return Outputs; }
+        }
+    }
+}

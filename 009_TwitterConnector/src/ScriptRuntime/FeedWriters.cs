@@ -1,0 +1,223 @@
+// Stand-in for the script server runtime that isn't in the first commit: the OData feed writer
+// (xwn) and service document writer (xPl) bases of JsonPayloadWriter and AtomServiceDocumentWriter.
+// They take the context's output items one by one (Is) and hand them to the subclass's steps;
+// the names and settings they read come from the context's output item (odata:*).
+using System;
+
+namespace Twitter.Connector
+{
+    /// <summary>Writes the rows of one entity set as an OData feed, or one entry (W).</summary>
+    internal class xwn : BaseHandler, IStepHandler
+    {
+        /// <summary>A column's output name and its type.</summary>
+        internal sealed class kJ
+        {
+            internal string Y;
+            internal string o;
+
+            public kJ(string name, string type)
+            {
+                Y = name;
+                o = type;
+            }
+        }
+
+        /// <summary>Schema namespace, entity set name and the set's path.</summary>
+        internal string bmu = "Default";
+        internal string bmv = "";
+        internal string bmx = "";
+        /// <summary>The service's base address (ends in /).</summary>
+        internal string R = "";
+        /// <summary>The request's input item (the $-options as odata:*).</summary>
+        internal Item ApiClient = new Item();
+        /// <summary>One entry rather than a feed.</summary>
+        internal bool W = false;
+        /// <summary>Rows written.</summary>
+        internal int q = 0;
+        /// <summary>Rows since the last flush.</summary>
+        internal int j = 0;
+        /// <summary>An error was written.</summary>
+        internal bool l = false;
+        /// <summary>Every column of a row is written (else only those of bna).</summary>
+        internal bool bnc = true;
+        /// <summary>The columns to write: name to kJ.</summary>
+        internal ItemBag bna = new ItemBag();
+        /// <summary>Selected fields of each expanded table (StringCollection), and the tables asked for.</summary>
+        internal ItemBag A = new ItemBag();
+        internal ItemBag D = new ItemBag();
+        /// <summary>The key of the current entry, as it follows the set's address.</summary>
+        internal TextBuilder C = new TextBuilder();
+        /// <summary>The operation whose outputs are written (a service operation's result).</summary>
+        internal ServiceOperation bmw = null;
+        private bool started = false;
+
+        public virtual void InitializeEntry(ExecutionContext context)
+        {
+            Item output = context.PeekOutput();
+            ApiClient = context.GetInput() ?? new Item();
+            R = output.h("odata:link");
+            if (R.Length > 0 && !R.EndsWith("/"))
+                R += "/";
+            if (output.h("odata:namespace").Length > 0)
+                bmu = output.h("odata:namespace");
+            bmv = output.h("odata:name");
+            bmx = bmv;
+            W = StringHelper2.V(output.h("odata:entry"), "true");
+            int version;
+            if (int.TryParse(output.h("odata:version"), out version))
+                r = version;
+            string select = ApiClient.h("odata:select");
+            if (select.Length > 0)
+            {
+                bnc = false;
+                foreach (string column in select.Split(','))
+                    if (column.Trim().Length > 0)
+                        bna.E(column.Trim(), new kJ(column.Trim(), "string"));
+            }
+            string expand = ApiClient.h("odata:expand");
+            foreach (string table in expand.Split(','))
+                if (table.Trim().Length > 0)
+                    D.E(table.Trim(), table.Trim());
+            bmw = context.GetObject("odata:operation") as ServiceOperation;
+        }
+
+        protected internal virtual bool CanWriteNested()
+        {
+            return false;
+        }
+
+        /// <summary>An error: the feed is not ended, the status says so.</summary>
+        protected internal virtual void BeginEntry(ExecutionContext context, ConnectorException error)
+        {
+            l = true;
+            Item response = context.GetItem("_response");
+            if (response != null)
+                response.eb("statuscode", "500");
+        }
+
+        protected internal virtual void WriteFeedStart(ExecutionContext context, Item row)
+        {
+        }
+
+        protected internal virtual void WriteEntry(ExecutionContext context, Item row)
+        {
+        }
+
+        protected internal virtual void WriteFeedEnd(ExecutionContext context)
+        {
+        }
+
+        /// <summary>Ends the feed; an entry asked for and not found is empty.</summary>
+        public virtual void WriteResponseBody(ExecutionContext context)
+        {
+            Start(context, null);
+            SetStatusCode(context, W && q == 0);
+            WriteFeedEnd(context);
+        }
+
+        protected internal virtual void SetStatusCode(ExecutionContext context, bool isEmpty)
+        {
+            Item response = context.GetItem("_response");
+            if (response != null && isEmpty)
+                response.eb("statuscode", "404");
+        }
+
+        /// <summary>Takes note of the entry's key (odata:key) for its address.</summary>
+        protected internal void M(Item row)
+        {
+            C = new TextBuilder();
+            string key = row.h("odata:key");
+            if (key.Length > 0)
+                C.Ft("(").Ft(key).Ft(")");
+        }
+
+        /// <summary>The column of a name: its kJ, or the name itself as a string.</summary>
+        protected internal kJ p(string name)
+        {
+            return (kJ)bna.q(name) ?? new kJ(name, "string");
+        }
+
+        /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
+        protected internal string U(ExecutionContext context)
+        {
+            string token = context.PeekOutput().h("odata:skiptoken");
+            return token.Length == 0 ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
+        }
+
+        private void Start(ExecutionContext context, Item row)
+        {
+            if (started)
+                return;
+            started = true;
+            InitializeEntry(context);
+            if (!W)
+                WriteFeedStart(context, row);
+        }
+
+        public void Is(ExecutionContext context, Item item)
+        {
+            Start(context, item);
+            WriteEntry(context, item);
+        }
+
+        public void WriteResponse(ExecutionContext context)
+        {
+            WriteResponseBody(context);
+        }
+
+        public void WriteError(ExecutionContext context, ConnectorException error)
+        {
+            BeginEntry(context, error);
+            F.Ft(JsonEscaper.X(ErrorFormatter.r(error)));
+            WW(context);
+        }
+
+        public void Complete(ExecutionContext context)
+        {
+            WW(context);
+        }
+    }
+
+    /// <summary>Writes the service document: one entry a collection the context hands on (WriteResourceEntry).</summary>
+    internal class xPl : BaseHandler, IStepHandler
+    {
+        /// <summary>The service's name.</summary>
+        internal string bmv = "Default";
+        /// <summary>The document's header is written.</summary>
+        internal bool bms = false;
+
+        public virtual void WriteServiceDocument(ExecutionContext context)
+        {
+        }
+
+        public virtual void WriteResourceEntry(ExecutionContext context, Item row)
+        {
+        }
+
+        protected internal virtual bool CanWriteFlat()
+        {
+            return false;
+        }
+
+        public void Is(ExecutionContext context, Item item)
+        {
+            WriteResourceEntry(context, item);
+        }
+
+        public void WriteResponse(ExecutionContext context)
+        {
+            WriteServiceDocument(context);
+        }
+
+        public void WriteError(ExecutionContext context, ConnectorException error)
+        {
+            F.Ft(ErrorFormatter.r(error));
+            WW(context);
+        }
+
+        public void Complete(ExecutionContext context)
+        {
+            WW(context);
+        }
+    }
+}

@@ -1,0 +1,351 @@
+// Stand-in for the script server runtime that isn't in the first commit: its helper functions as
+// the context, the info keyword and the writers call them (names, option sets, escaping, splits,
+// OData key paths). What needs the script compiler or the web host is refused.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Text;
+using System.Text.RegularExpressions;
+
+namespace Twitter.Connector
+{
+    internal static class Helpers
+    {
+        /// <summary>Null or empty.</summary>
+        public static bool X(string s)
+        {
+            return string.IsNullOrEmpty(s);
+        }
+
+        /// <summary>Equal without regard to case.</summary>
+        public static bool p(string a, string b)
+        {
+            return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+        }
+
+        /// <summary>The key a binding or item name is kept under.</summary>
+        public static string i(string name)
+        {
+            return (name ?? "").ToLowerInvariant();
+        }
+
+        /// <summary>The address of the script being served: the current request's, or "" without a web host.</summary>
+        public static string i()
+        {
+            QueryResult request = SessionFactory.M();
+            return request == null ? "" : request.R("~");
+        }
+
+        /// <summary>The name of an item, trimmed; an empty name is refused.</summary>
+        public static string hS(string name)
+        {
+            string key = (name ?? "").Trim();
+            if (key.Length == 0)
+                throw new ConnectorException("mirorel:item_name", "An item name can not be empty.");
+            return key;
+        }
+
+        /// <summary>The operation a script name stands for: that needs the script compiler.</summary>
+        public static ItemAction o(ExecutionContext context, string prefix, string name)
+        {
+            throw new NotSupportedException("Running the script operation '" + name + "' needs the script server's compiler, which is not part of this provider.");
+        }
+
+        /// <summary>Text escaped for XML.</summary>
+        public static string o(string text)
+        {
+            if (text == null)
+                return "";
+            return text.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\"", "&quot;").Replace("'", "&apos;");
+        }
+
+        /// <summary>The time now, as an XML date.</summary>
+        public static string o()
+        {
+            return DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>A command's name: its class name.</summary>
+        public static string S(ICommand command)
+        {
+            return command.GetType().Name;
+        }
+
+        /// <summary>Reads a posted OData entry into the post data item: that is the web host's request reader.</summary>
+        public static void S(ExecutionContext context, Item postData, string post, bool isJson)
+        {
+            throw new NotSupportedException("Reading a posted " + (isJson ? "JSON" : "Atom") + " entry needs the script server's web host, which is not part of this provider.");
+        }
+
+        /// <summary>Marks the post data item as read.</summary>
+        public static void hp(Item postData)
+        {
+            postData.f(true);
+        }
+
+        /// <summary>Adds the options of a comma-separated list.</summary>
+        public static void N(string options, RequestOptions target)
+        {
+            foreach (string option in (options ?? "").Split(','))
+                if (option.Trim().Length > 0)
+                    target.Set.Add(option.Trim().ToLowerInvariant());
+        }
+
+        /// <summary>Whether an option is set.</summary>
+        public static bool w(string option, RequestOptions options)
+        {
+            return options.Set.Contains((option ?? "").ToLowerInvariant());
+        }
+
+        /// <summary>The name of a script: its file name without the extension.</summary>
+        public static string w(string path)
+        {
+            if (X(path))
+                return "MIRORELOperation";
+            return System.IO.Path.GetFileNameWithoutExtension(path.Replace('\\', '/').Substring(path.Replace('\\', '/').LastIndexOf('/') + 1));
+        }
+
+        /// <summary>Whether a name fits a pattern: * takes any run of characters.</summary>
+        public static bool aj(string name, string pattern)
+        {
+            if (pattern == null || pattern == "*")
+                return true;
+            string regex = "^" + Regex.Escape(pattern).Replace("\\*", ".*") + "$";
+            return Regex.IsMatch(name ?? "", regex, RegexOptions.IgnoreCase);
+        }
+
+        /// <summary>The parts of a list, trimmed.</summary>
+        public static ItemList ap(string value, string separator)
+        {
+            ItemList parts = new ItemList();
+            foreach (string part in StringHelper.et(value, separator))
+                parts.Add(part);
+            return parts;
+        }
+
+        /// <summary>Text with its HTML character references and percent escapes undone, in lower case.</summary>
+        public static string h(string value)
+        {
+            string text = System.Net.WebUtility.HtmlDecode(value ?? "");
+            try
+            {
+                text = Uri.UnescapeDataString(text);
+            }
+            catch (UriFormatException)
+            {
+            }
+            return text.ToLowerInvariant();
+        }
+
+        /// <summary>
+        /// Reads the key of an OData path (Table(1) or Table(a='x',b=2)) into pathInfo: a lone key as
+        /// _defaultVALUE, named keys under their names. False when the path has no key.
+        /// </summary>
+        public static bool aC(string path, Item pathInfo)
+        {
+            if (X(path))
+                return false;
+            int open = path.IndexOf('(');
+            int close = path.LastIndexOf(')');
+            if (open < 0 || close < open)
+                return false;
+            string keys = path.Substring(open + 1, close - open - 1).Trim();
+            if (keys.Length == 0)
+                return false;
+            foreach (string part in SplitKeys(keys))
+            {
+                int eq = part.IndexOf('=');
+                if (eq < 0)
+                    pathInfo.eb("_defaultVALUE", Unquote(part.Trim()));
+                else
+                    pathInfo.eb(part.Substring(0, eq).Trim(), Unquote(part.Substring(eq + 1).Trim()));
+            }
+            return true;
+        }
+
+        private static List<string> SplitKeys(string keys)
+        {
+            List<string> parts = new List<string>();
+            StringBuilder part = new StringBuilder();
+            bool quoted = false;
+            foreach (char c in keys)
+            {
+                if (c == '\'')
+                    quoted = !quoted;
+                if (c == ',' && !quoted)
+                {
+                    parts.Add(part.ToString());
+                    part.Length = 0;
+                }
+                else
+                    part.Append(c);
+            }
+            parts.Add(part.ToString());
+            return parts;
+        }
+
+        private static string Unquote(string value)
+        {
+            if (value.Length >= 2 && value[0] == '\'' && value[value.Length - 1] == '\'')
+                return value.Substring(1, value.Length - 2).Replace("''", "'");
+            return Uri.UnescapeDataString(value);
+        }
+
+        /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name.</summary>
+        public static KnownAttribute hV(string name)
+        {
+            if (X(name) || !Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_:.\\-]*#?$|^[A-Za-z0-9_:.\\-]*\\*[A-Za-z0-9_:.\\-*]*$"))
+                return null;
+            KnownAttribute attribute = new KnownAttribute();
+            attribute.t = name.IndexOf('*') >= 0;
+            attribute.bls = !attribute.t && name.EndsWith("#");
+            attribute.u = attribute.bls ? name.Substring(0, name.Length - 1) : name;
+            attribute.w = attribute.bls ? name : name + "#";
+            return attribute;
+        }
+    }
+
+    /// <summary>An attribute name read by Helpers.hV: u the plain name, w the all-values name, bls all values, t a pattern.</summary>
+    internal sealed class KnownAttribute
+    {
+        internal string u;
+        internal string w;
+        internal bool bls;
+        internal bool t;
+    }
+
+    /// <summary>A name=value pair read from its text (V): j the name, f the value; j stays null without '='.</summary>
+    internal sealed class KeyValue
+    {
+        internal string j;
+        internal string f;
+
+        public void V(string text)
+        {
+            int eq = (text ?? "").IndexOf('=');
+            if (eq <= 0)
+                return;
+            j = text.Substring(0, eq).Trim();
+            f = text.Substring(eq + 1).Trim();
+        }
+
+        /// <summary>Sets the pair.</summary>
+        public void M(string name, string value)
+        {
+            j = name == null ? null : name.Trim();
+            f = value;
+        }
+    }
+
+    /// <summary>Names the runtime reserves.</summary>
+    internal static class Constants
+    {
+        /// <summary>The request option whose value the context keeps (Options.x).</summary>
+        internal static string R = "x";
+    }
+
+    /// <summary>Text as UTF-8 bytes.</summary>
+    internal static class ByteEncoder
+    {
+        public static byte[] jf(string text)
+        {
+            return Encoding.UTF8.GetBytes(text ?? "");
+        }
+
+        /// <summary>The parts of a list between the separators, trimmed if asked, empty parts kept if asked.</summary>
+        public static string[] G(string text, string separator, bool trim, bool keepEmpty)
+        {
+            List<string> parts = new List<string>();
+            foreach (string part in StringHelper.et(text, separator))
+            {
+                string value = trim ? part.Trim() : part;
+                if (keepEmpty || value.Length > 0)
+                    parts.Add(value);
+            }
+            return parts.ToArray();
+        }
+    }
+
+    /// <summary>Text escaped for a JSON string.</summary>
+    internal static class JsonEscaper
+    {
+        public static string X(string text)
+        {
+            if (text == null)
+                return "";
+            StringBuilder sb = new StringBuilder(text.Length);
+            foreach (char c in text)
+            {
+                switch (c)
+                {
+                    case '"': sb.Append("\\\""); break;
+                    case '\\': sb.Append("\\\\"); break;
+                    case '\n': sb.Append("\\n"); break;
+                    case '\r': sb.Append("\\r"); break;
+                    case '\t': sb.Append("\\t"); break;
+                    case '\b': sb.Append("\\b"); break;
+                    case '\f': sb.Append("\\f"); break;
+                    default:
+                        if (c < ' ')
+                            sb.Append("\\u").Append(((int)c).ToString("x4"));
+                        else
+                            sb.Append(c);
+                        break;
+                }
+            }
+            return sb.ToString();
+        }
+    }
+
+    /// <summary>The numbered error of a script operation, its message formatted with its arguments.</summary>
+    internal static class ExceptionFactory
+    {
+        public static ConnectorException Y(string code, string format, object[] args)
+        {
+            return new ConnectorException(code, string.Format(CultureInfo.InvariantCulture, format, args));
+        }
+    }
+
+    /// <summary>The page around the phone form of an operation (jQuery Mobile markup).</summary>
+    internal static class HtmlBuilder
+    {
+        public static string B(string title)
+        {
+            return "<!DOCTYPE html>\n<html>\n<head>\n  <title>" + Helpers.o(title) + "</title>\n"
+                + "  <meta name=\"viewport\" content=\"width=device-width, initial-scale=1\">\n</head>\n<body>\n";
+        }
+
+        /// <summary>One input field: a select of the allowed values, else a text box.</summary>
+        public static string i(string name, string id, string style, string defaultValue, string description, ItemList values)
+        {
+            StringBuilder field = new StringBuilder();
+            field.Append("    <div data-role=\"fieldcontain\">\n");
+            field.Append("      <label for=\"").Append(id).Append("\">").Append(Helpers.o(name)).Append("</label>\n");
+            if (values != null && values.G() > 0)
+            {
+                field.Append("      <select name=\"").Append(Helpers.o(name)).Append("\" id=\"").Append(id).Append("\">\n");
+                for (int n = 0; n < values.G(); n++)
+                {
+                    string value = Convert.ToString(values.h(n));
+                    field.Append("        <option value=\"").Append(Helpers.o(value)).Append('"')
+                        .Append(value == defaultValue ? " selected=\"selected\"" : "").Append('>')
+                        .Append(Helpers.o(value)).Append("</option>\n");
+                }
+                field.Append("      </select>\n");
+            }
+            else
+            {
+                string type = string.Equals(style, "password", StringComparison.OrdinalIgnoreCase) ? "password" : "text";
+                field.Append("      <input type=\"").Append(type).Append("\" name=\"").Append(Helpers.o(name)).Append("\" id=\"").Append(id)
+                    .Append("\" value=\"").Append(Helpers.o(defaultValue)).Append("\" placeholder=\"").Append(Helpers.o(description)).Append("\"/>\n");
+            }
+            field.Append("    </div>\n");
+            return field.ToString();
+        }
+
+        public static string E()
+        {
+            return "</div>\n</body>\n</html>\n";
+        }
+    }
+}

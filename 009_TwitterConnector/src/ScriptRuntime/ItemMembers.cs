@@ -1,0 +1,195 @@
+// Stand-in for the script server runtime that isn't in the first commit: the members its
+// context and writers call on the part's own record and list classes (Item, ItemList, ItemBag,
+// TextBuilder, StringCollection). A script item is the part's Item under a name (r).
+using System;
+using System.Collections.Generic;
+
+namespace Twitter.Connector
+{
+    internal partial class Item
+    {
+        /// <summary>The item's name in its context.</summary>
+        internal string r;
+        /// <summary>The item it was made from (the output item from the input item).</summary>
+        internal Item linked;
+        /// <summary>Its names are read without regard to case (always so here) and it is marked as request data.</summary>
+        internal bool marked;
+        /// <summary>The namespace prefix of its names.</summary>
+        internal string prefix = "";
+
+        public Item(string name)
+        {
+            r = name;
+        }
+
+        /// <summary>Sets one value under name, replacing the values held.</summary>
+        public void eb(string name, string value)
+        {
+            Remove(name);
+            if (value != null)
+                attributes.Add(new ItemAttribute(name, value));
+        }
+
+        public void eI(string name, string value)
+        {
+            eb(name, value);
+        }
+
+        /// <summary>Sets the values of a list under name; null removes them.</summary>
+        public void eI(string name, ItemList values)
+        {
+            Remove(name);
+            if (values == null)
+                return;
+            for (int n = 0; n < values.G(); n++)
+                attributes.Add(new ItemAttribute(name, Convert.ToString(values.h(n))));
+        }
+
+        /// <summary>Declares a namespace prefix (xmlns:prefix).</summary>
+        public void et(string prefix, string uri)
+        {
+            eb("xmlns:" + prefix, uri);
+        }
+
+        /// <summary>The prefix names without one take.</summary>
+        public void C(string prefix)
+        {
+            this.prefix = prefix ?? "";
+        }
+
+        /// <summary>The first value under name, or null.</summary>
+        public string yO(string name, bool anyCase)
+        {
+            return Find(name, 0);
+        }
+
+        /// <summary>The values under name, or null when there is none.</summary>
+        public ItemList yQ(string name, bool anyCase)
+        {
+            ItemList values = new ItemList();
+            foreach (ItemAttribute a in attributes)
+                if (string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase))
+                    values.Add(a.Value);
+            return values.G() == 0 ? null : values;
+        }
+
+        /// <summary>The number of values under name.</summary>
+        public int yk(string name, bool anyCase)
+        {
+            return i(name);
+        }
+
+        /// <summary>The n-th value (from 1) under name, or "".</summary>
+        public string l(string name, int n)
+        {
+            return Find(name, n - 1) ?? "";
+        }
+
+        /// <summary>The names that fit the pattern (a trailing * takes any end), each once.</summary>
+        public ItemList M(string pattern)
+        {
+            ItemList names = new ItemList();
+            List<string> seen = new List<string>();
+            foreach (ItemAttribute a in attributes)
+            {
+                if (!Helpers.aj(a.Name, pattern) || seen.Contains(a.Name.ToLowerInvariant()))
+                    continue;
+                seen.Add(a.Name.ToLowerInvariant());
+                names.Add(a.Name);
+            }
+            return names;
+        }
+
+        /// <summary>All names, each once (a pattern of null takes all).</summary>
+        public ItemList yZ(string pattern, bool anyCase)
+        {
+            return M(pattern ?? "*");
+        }
+
+        /// <summary>Removes the values whose names fit the pattern.</summary>
+        public void Le(string pattern)
+        {
+            attributes.RemoveAll(a => Helpers.aj(a.Name, pattern));
+        }
+
+        /// <summary>Takes every value of another item; replace drops the values of the same names first.</summary>
+        public void ys(Item other, bool replace)
+        {
+            if (replace)
+                X(other.i());
+            else
+                attributes.AddRange(other.i());
+        }
+
+        public void Ly(Item from)
+        {
+            linked = from;
+        }
+
+        public void f(bool mark)
+        {
+            marked = mark;
+        }
+    }
+
+    internal partial class ItemList
+    {
+        /// <summary>The item at index (the same as h).</summary>
+        public object V(int index)
+        {
+            return items[index];
+        }
+
+        /// <summary>Sets the item at index.</summary>
+        public void E(object item, int index)
+        {
+            items[index] = item;
+        }
+
+        public void X(object item)
+        {
+            items.Add(item);
+        }
+
+        public Cursor Y()
+        {
+            return new Cursor(items.ToArray());
+        }
+    }
+
+    internal partial class ItemBag
+    {
+        public void E(object key, object value)
+        {
+            E((string)key, value);
+        }
+
+        public object q(object key)
+        {
+            return q((string)key);
+        }
+    }
+
+    internal partial class TextBuilder
+    {
+        public TextBuilder Ft(TextBuilder text)
+        {
+            sb.Append(text.ToString());
+            return this;
+        }
+
+        /// <summary>Removes the characters from start up to end.</summary>
+        public void q(int start, int end)
+        {
+            sb.Remove(start, end - start);
+        }
+    }
+
+    internal partial class StringCollection<T>
+    {
+        public bool Contains(T item)
+        {
+            return items.Contains(item);
+        }
+    }
+}

@@ -1,0 +1,97 @@
+// Stand-in for the script server runtime that isn't in the first commit: the step handler a
+// script context hands each output item to, and the OData output writer bases the part's
+// writers (JsonPayloadWriter, AtomServiceDocumentWriter, ...) derive from. The writers keep
+// their text in F and write it to the context's response (WW).
+using System;
+
+namespace Twitter.Connector
+{
+    /// <summary>Takes the items a script produces (Is), then writes the response or the error.</summary>
+    internal interface IStepHandler
+    {
+        void Is(ExecutionContext context, Item item);
+        void WriteResponse(ExecutionContext context);
+        void WriteError(ExecutionContext context, ConnectorException error);
+        void Complete(ExecutionContext context);
+    }
+
+    /// <summary>Base of the output writers: the text written so far and the OData version asked for.</summary>
+    internal class BaseHandler
+    {
+        /// <summary>OData versions: N the first JSON form, L version 2, bml version 3, P version 4.</summary>
+        internal static int N = 1;
+        internal static int L = 2;
+        internal static int bml = 3;
+        internal static int P = 4;
+        /// <summary>Indents of the service document.</summary>
+        internal static string Y = "  ";
+        internal static string bmo = "    ";
+        internal static string bmp = "      ";
+
+        internal TextBuilder F = new TextBuilder();
+        /// <summary>The OData version of the request.</summary>
+        internal int r = L;
+
+        /// <summary>Writes the text held so far to the response and empties it.</summary>
+        protected internal void WW(ExecutionContext context)
+        {
+            if (F.q() == 0)
+                return;
+            if (context.Response != null)
+            {
+                context.Response.WA(ByteEncoder.jf(F.ToString()));
+                context.Response.Wv();
+            }
+            else
+            {
+                byte[] previous = context.Options.f ?? new byte[0];
+                byte[] text = ByteEncoder.jf(F.ToString());
+                byte[] all = new byte[previous.Length + text.Length];
+                Buffer.BlockCopy(previous, 0, all, 0, previous.Length);
+                Buffer.BlockCopy(text, 0, all, previous.Length, text.Length);
+                context.Options.f = all;
+            }
+            F.SetLength(0);
+        }
+
+        /// <summary>Writes the separator between two values.</summary>
+        protected internal void q()
+        {
+            U(F);
+        }
+
+        /// <summary>Writes one property into the feed.</summary>
+        protected internal void q(string name, string type, string value)
+        {
+            f(name, type, value, F);
+        }
+
+        /// <summary>Writes one property "name": value, quoted unless it is a number or a boolean.</summary>
+        protected internal void f(string name, string type, string value, TextBuilder text)
+        {
+            text.Ft("\"").Ft(JsonEscaper.X(name)).Ft("\": ");
+            if (value == null)
+            {
+                text.Ft("null");
+                return;
+            }
+            string t = (type ?? "").ToLower();
+            bool bare = t == "bool" || t == "boolean" || t == "int" || t == "integer" || t == "long"
+                || t == "double" || t == "decimal" || t == "float" || t == "number";
+            if (bare && value.Length > 0)
+                text.Ft(value.ToLower() == "true" || value.ToLower() == "false" ? value.ToLower() : value);
+            else
+                text.Ft("\"").Ft(JsonEscaper.X(value)).Ft("\"");
+        }
+
+        protected internal void U(TextBuilder text)
+        {
+            text.Ft(",");
+        }
+
+        protected internal virtual string GetContentType(ExecutionContext context)
+        {
+            return "application/json;charset=utf-8";
+        }
+    }
+}

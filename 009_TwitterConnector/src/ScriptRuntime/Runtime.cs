@@ -1,0 +1,486 @@
+// Stand-in for the script server runtime that isn't in the first commit: the engine a script
+// context (ExecutionContext) is made from, its stacks, options, response body and data source,
+// and the registry, pipelines and actions that would compile and run scripts. What holds or
+// passes data does so; what would compile or run a script refuses (NotSupportedException).
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Reflection;
+
+namespace Twitter.Connector
+{
+    /// <summary>A stack of values: l pushes (or inserts at an index from the bottom), q peeks, B pops, M reads from the bottom.</summary>
+    internal sealed class ValueStack
+    {
+        private readonly List<object> items = new List<object>();
+
+        public void l(object value)
+        {
+            items.Add(value);
+        }
+
+        public void l(object value, int index)
+        {
+            items.Insert(index, value);
+        }
+
+        public object q()
+        {
+            return items.Count == 0 ? null : items[items.Count - 1];
+        }
+
+        public object B()
+        {
+            if (items.Count == 0)
+                throw new InvalidOperationException("The stack is empty.");
+            object value = items[items.Count - 1];
+            items.RemoveAt(items.Count - 1);
+            return value;
+        }
+
+        public object M(int index)
+        {
+            return items[index];
+        }
+    }
+
+    /// <summary>A body of bytes: the response a context writes (WA writes, Wv flushes), or a stream read whole.</summary>
+    internal sealed class BinaryBlob
+    {
+        private readonly Stream stream;
+
+        public BinaryBlob()
+        {
+            stream = new MemoryStream();
+        }
+
+        public BinaryBlob(Stream stream)
+        {
+            this.stream = stream;
+        }
+
+        public void WA(byte[] data)
+        {
+            stream.Write(data, 0, data.Length);
+        }
+
+        public void Wv()
+        {
+            stream.Flush();
+        }
+
+        public byte[] ToArray()
+        {
+            MemoryStream memory = stream as MemoryStream;
+            if (memory != null)
+                return memory.ToArray();
+            MemoryStream copy = new MemoryStream();
+            stream.CopyTo(copy);
+            return copy.ToArray();
+        }
+    }
+
+    /// <summary>
+    /// The options of one request: the format asked for (p), the mode (U), the operation's name (o),
+    /// the JSONP callback (L), the chunk size (t), the response bytes (f), the value resolver's
+    /// source (Q), the pipeline (B), flags and the named options set through Helpers.N.
+    /// </summary>
+    internal sealed class RequestOptions
+    {
+        /// <summary>Settings of the runtime; 0: names starting with _ are reserved.</summary>
+        internal static bool[] Flags = new bool[] { true };
+
+        internal string o;
+        internal string p;
+        internal string U;
+        internal string L;
+        internal string t;
+        internal string x;
+        internal string Q;
+        internal byte[] f;
+        internal bool b;
+        internal bool blu;
+        internal Pipeline B;
+        internal readonly HashSet<string> Set = new HashSet<string>();
+
+        public static bool T(int flag)
+        {
+            return flag < Flags.Length && Flags[flag];
+        }
+    }
+
+    /// <summary>A binding of a context, kept under its name (I).</summary>
+    internal class Binding
+    {
+        internal string I;
+    }
+
+    /// <summary>Named values a script reads (yv).</summary>
+    internal class DataSource
+    {
+        private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+
+        public void Set(string name, object value)
+        {
+            values[name] = value;
+        }
+
+        public object yv(string name)
+        {
+            object value;
+            return values.TryGetValue(name, out value) ? value : null;
+        }
+    }
+
+    /// <summary>The provider of a script engine.</summary>
+    internal class Provider
+    {
+    }
+
+    /// <summary>The script compiler: not in the first commit.</summary>
+    internal class Compiler
+    {
+    }
+
+    /// <summary>A chain a script's output goes through.</summary>
+    internal class Pipeline
+    {
+        internal readonly Pipeline Next;
+        internal readonly Compiler Compiler;
+
+        public Pipeline(Pipeline next, Compiler compiler)
+        {
+            Next = next;
+            Compiler = compiler;
+        }
+    }
+
+    /// <summary>The pipeline of a script's return values, over its data source.</summary>
+    internal sealed class ReturnPipeline : Pipeline
+    {
+        internal readonly DataSource Source;
+
+        public ReturnPipeline(Compiler compiler, DataSource source)
+            : base(null, compiler)
+        {
+            Source = source;
+        }
+    }
+
+    /// <summary>The pipeline of a script's statements, ahead of its return pipeline.</summary>
+    internal sealed class ScriptPipeline : Pipeline
+    {
+        public ScriptPipeline(Pipeline returns, Compiler compiler)
+            : base(returns, compiler)
+        {
+        }
+    }
+
+    /// <summary>Runs a named script operation (m): that needs the compiler.</summary>
+    internal class xmz
+    {
+        public void m(string name, Item input, IRowReceiver receiver, Item output, Item meta, DataSource source)
+        {
+            throw new NotSupportedException("Calling the script operation '" + name + "' needs the script server's compiler, which is not part of this provider.");
+        }
+    }
+
+    /// <summary>The script engine a context is made from: its provider (C), compiler (E), call pipeline (r) and default prefix (G).</summary>
+    internal class Engine
+    {
+        internal Provider Provider = new Provider();
+        internal Compiler Compiler = new Compiler();
+        internal xmz Calls = new xmz();
+        internal string Prefix = "";
+
+        public Provider C()
+        {
+            return Provider;
+        }
+
+        public Compiler E()
+        {
+            return Compiler;
+        }
+
+        public xmz r()
+        {
+            return Calls;
+        }
+
+        public string G()
+        {
+            return Prefix;
+        }
+    }
+
+    /// <summary>Told when a keyword starts (Y), ends (o) or fails (v).</summary>
+    internal class ProcessListener
+    {
+        public virtual void Y(ExecutionContext context, Directive directive)
+        {
+        }
+
+        public virtual void o(ExecutionContext context, Directive directive)
+        {
+        }
+
+        public virtual void v(ExecutionContext context, Directive directive, ConnectorException error)
+        {
+        }
+    }
+
+    /// <summary>What a context runs under a name (yj).</summary>
+    internal abstract class ItemAction
+    {
+        public abstract void yj(ExecutionContext context, bool first);
+    }
+
+    /// <summary>Runs one of the part's commands in a context: its rows go to the context's callback.</summary>
+    internal sealed class ServiceAction : ItemAction
+    {
+        private readonly ICommand command;
+
+        public ServiceAction(ICommand command)
+        {
+            this.command = command;
+        }
+
+        public override void yj(ExecutionContext context, bool first)
+        {
+            command.Execute(new ContextWrapper(context));
+        }
+    }
+
+    /// <summary>A compiled script, template, definition or provider handler a registry hands out.</summary>
+    internal class CompiledObject
+    {
+    }
+
+    internal class TemplateObject
+    {
+    }
+
+    internal class DefinitionObject
+    {
+    }
+
+    internal class ProviderHandler
+    {
+    }
+
+    /// <summary>Finds compiled services, templates, functions, handlers, sources and definitions by name: they come from the compiler.</summary>
+    internal sealed class ServiceRegistry
+    {
+        private static NotSupportedException Refuse(string what, string name)
+        {
+            return new NotSupportedException("The " + what + " '" + name + "' is compiled by the script server, which is not part of this provider.");
+        }
+
+        public CompiledObject N(string name, ExecutionContext context)
+        {
+            throw Refuse("service", name);
+        }
+
+        public TemplateObject r(string name, ExecutionContext context)
+        {
+            throw Refuse("template", name);
+        }
+
+        public MethodInfo i(string source, string function, string[] args, ExecutionContext context)
+        {
+            throw Refuse("function", source + "." + function);
+        }
+
+        public ProviderHandler q(string name, ExecutionContext context)
+        {
+            throw Refuse("handler", name);
+        }
+
+        public ICommand l(string name, ExecutionContext context)
+        {
+            throw Refuse("source", name);
+        }
+
+        public DefinitionObject J(string name, ExecutionContext context)
+        {
+            throw Refuse("definition", name);
+        }
+    }
+
+    /// <summary>A query over a context: f runs it, N runs it with parameters, w gives its rows (the first is the output).</summary>
+    internal abstract class QueryHandler
+    {
+        internal static int P = 1;
+        internal int W;
+        internal bool H;
+
+        public abstract void f(ExecutionContext context);
+
+        public abstract void N(ExecutionContext context, Item parameters);
+
+        public abstract ItemList w();
+    }
+
+    /// <summary>The web request being served: M its session, R a path resolved against the script's address.</summary>
+    internal class QueryResult
+    {
+        internal string Address = "";
+        internal object Session;
+
+        public object M()
+        {
+            return Session;
+        }
+
+        public string R(string path)
+        {
+            return path == "~" ? Address : Address + path;
+        }
+    }
+
+    /// <summary>The request the current thread serves: none without the script server's web host.</summary>
+    internal static class SessionFactory
+    {
+        [ThreadStatic]
+        internal static QueryResult Current;
+
+        public static QueryResult M()
+        {
+            return Current;
+        }
+    }
+
+    /// <summary>The database a request names (its "@db" part).</summary>
+    internal static class xmo
+    {
+        public static string o(QueryResult request)
+        {
+            if (request == null)
+                return null;
+            int at = request.Address.IndexOf('@');
+            return at < 0 ? null : request.Address.Substring(at + 1).TrimEnd('/');
+        }
+    }
+
+    /// <summary>Reads an input from the web host's request (query, form, cookies, headers): not in the first commit.</summary>
+    internal sealed class ValueResolver
+    {
+        private readonly string source;
+
+        public ValueResolver(string source)
+        {
+            this.source = source;
+        }
+
+        public string Y(string name)
+        {
+            throw new NotSupportedException("Reading '" + name + "' from the request's " + source + " needs the script server's web host, which is not part of this provider.");
+        }
+    }
+
+    /// <summary>An item of a context that belongs to that context (the _ items the runtime makes).</summary>
+    internal class ContextBoundItem : Item
+    {
+        protected readonly ExecutionContext context;
+
+        public ContextBoundItem(ExecutionContext context, string name)
+            : base(name)
+        {
+            this.context = context;
+        }
+    }
+
+    /// <summary>_: the item whose values go to the context's callback.</summary>
+    internal sealed class CallbackItem : ContextBoundItem
+    {
+        public CallbackItem(ExecutionContext context) : base(context, "_") { }
+    }
+
+    /// <summary>The web host's items: headers, request, response, cookies, session.</summary>
+    internal sealed class HttpHeaders : ContextBoundItem
+    {
+        public HttpHeaders(ExecutionContext context) : base(context, "_httpheaders") { }
+    }
+
+    internal sealed class RequestItem : Item
+    {
+        public RequestItem() : base("_request") { }
+    }
+
+    internal sealed class ResponseItem : ContextBoundItem
+    {
+        public ResponseItem(ExecutionContext context) : base(context, "_response") { }
+    }
+
+    internal sealed class CookiesItem : ContextBoundItem
+    {
+        public CookiesItem(ExecutionContext context) : base(context, "_cookies") { }
+    }
+
+    internal sealed class SessionItem : Item
+    {
+        public SessionItem() : base("_session") { }
+    }
+
+    /// <summary>The server's, the runtime's, the context's and the settings items.</summary>
+    internal sealed class ServerItem : ContextBoundItem
+    {
+        internal static string c = "_server";
+
+        public ServerItem(ExecutionContext context) : base(context, c) { }
+    }
+
+    internal sealed class AboutItem : ContextBoundItem
+    {
+        public AboutItem(ExecutionContext context) : base(context, "_about") { }
+    }
+
+    internal sealed class ContextItem : ContextBoundItem
+    {
+        public ContextItem(ExecutionContext context) : base(context, "_context") { }
+    }
+
+    internal sealed class MirorelItem : ContextBoundItem
+    {
+        internal static string N = "_runtime";
+
+        public MirorelItem(ExecutionContext context) : base(context, N) { }
+    }
+
+    internal sealed class SettingsItem : ContextBoundItem
+    {
+        public SettingsItem(ExecutionContext context) : base(context, "_mirorel") { }
+    }
+
+    internal sealed class SettingsService : ContextBoundItem
+    {
+        public SettingsService(ExecutionContext context) : base(context, "_settings") { }
+    }
+
+    /// <summary>The file, language and log services a context hands out (CreateService).</summary>
+    internal class ContextService
+    {
+        protected readonly ExecutionContext context;
+
+        public ContextService(ExecutionContext context)
+        {
+            this.context = context;
+        }
+    }
+
+    internal sealed class FileService : ContextService
+    {
+        public FileService(ExecutionContext context) : base(context) { }
+    }
+
+    internal sealed class LanguageService : ContextService
+    {
+        public LanguageService(ExecutionContext context) : base(context) { }
+    }
+
+    internal sealed class LogService : ContextService
+    {
+        public LogService(ExecutionContext context) : base(context) { }
+    }
+}
