@@ -32,6 +32,17 @@ namespace ODataProvider
 			return algorithm;
 		}
 
+		/// <summary>The keyed hash (HMAC) algorithm of that name.</summary>
+		public static KeyedHashAlgorithm JX(string name)
+		{
+			KeyedHashAlgorithm algorithm = KeyedHashAlgorithm.Create(name);
+			if (algorithm == null) throw new CryptographicException("Unknown keyed hash algorithm " + name + ".");
+			return algorithm;
+		}
+
+		/// <summary>Sets the key of the keyed hash.</summary>
+		public static void q(KeyedHashAlgorithm algorithm, byte[] key) { algorithm.Key = key; }
+
 		/// <summary>The key size of the algorithm.</summary>
 		public static int h(AsymmetricAlgorithm algorithm) { return algorithm.KeySize; }
 
@@ -69,13 +80,20 @@ namespace ODataProvider
 		public void SetStorePassword(string value) { this.storePassword = value ?? ""; }
 		public void SetSubject(string value) { this.subject = value ?? "*"; }
 
+		/// <summary>The store data as a blob: base64 text decoded, else the bytes themselves.</summary>
+		private byte[] Blob()
+		{
+			try { return Convert.FromBase64String(System.Text.Encoding.UTF8.GetString(this.storeData)); }
+			catch (FormatException) { return this.storeData; }
+		}
+
 		/// <summary>The certificate with its private key: from a PFX file (2) or PFX blob (3), or from the user (0) or machine (1) store by subject.</summary>
 		public X509Certificate2 Load()
 		{
 			switch (this.storeType)
 			{
 				case 2: return new X509Certificate2(System.Text.Encoding.UTF8.GetString(this.storeData), this.storePassword, X509KeyStorageFlags.Exportable);
-				case 3: return new X509Certificate2(this.storeData, this.storePassword, X509KeyStorageFlags.Exportable);
+				case 3: return new X509Certificate2(Blob(), this.storePassword, X509KeyStorageFlags.Exportable);
 				case 0:
 				case 1:
 					X509Store store = new X509Store(System.Text.Encoding.UTF8.GetString(this.storeData), this.storeType == 0 ? StoreLocation.CurrentUser : StoreLocation.LocalMachine);
@@ -126,6 +144,12 @@ namespace ODataProvider
 	internal abstract class KeyParameterBase
 	{
 		public abstract object Clone();
+	}
+
+	/// <summary>A SHA-3 engine and its version (the framework has none, so the SHA-3 algorithms are refused).</summary>
+	internal interface ISha3Configurable
+	{
+		void r(int version);
 	}
 
 	/// <summary>The owner of a processor that takes its messages and progress.</summary>

@@ -928,6 +928,12 @@ namespace ODataProvider
 			return text;
 		}
 
+		/// <summary>Appends the first count bytes.</summary>
+		public static void d(this ByteBuffer buffer, byte[] bytes, int count)
+		{
+			for (int k = 0; k < count; k++) buffer.d(bytes[k]);
+		}
+
 		/// <summary>Holds the first count bytes instead of its content.</summary>
 		public static void X(this ByteBuffer buffer, byte[] bytes, int count)
 		{

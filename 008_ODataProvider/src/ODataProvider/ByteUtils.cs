@@ -57,6 +57,13 @@ namespace ODataProvider
 		}
 
 		/// <summary>A copy of count bytes from offset.</summary>
+		/// <summary>A copy of count bytes from offset (X and CopyRange are a's other names).</summary>
+		public static byte[] X(byte[] bytes, int offset, int count) { return a(bytes, offset, count); }
+		public static byte[] CopyRange(byte[] bytes, int offset, int count) { return a(bytes, offset, count); }
+
+		/// <summary>The UTF-8 bytes of a setting given as text (a certificate store's path or content).</summary>
+		public static byte[] DecodeString(string text) { return JW(text); }
+
 		/// <summary>Bytes as ASCII text.</summary>
 		public static string Jb(byte[] bytes) { return bytes == null ? "" : Encoding.ASCII.GetString(bytes); }
 

@@ -261,7 +261,7 @@ namespace ODataProvider
             return result;
         }
 
-        protected internal override string GetSetting(IParameterSource jma)
+        protected internal override string GetOption(IParameterSource jma)
         {
             // HashSize can only be read. An attempt to set it falls through and returns an empty
             // string.
@@ -290,20 +290,20 @@ namespace ODataProvider
             {
                 if (jma.m())
                 {
-                    return base.GetSetting(jma);
+                    return base.GetOption(jma);
                 }
                 // The engine is rebuilt only when the FIPS setting actually changes, so the new
                 // setting applies to the algorithm that is created.
                 var flag5 = MimeContext.dxd != jma.s();
                 if (flag5)
                 {
-                    base.GetSetting(jma);
+                    base.GetOption(jma);
                     CreateAlgorithm();
                 }
             }
             else
             {
-                return base.GetSetting(jma);
+                return base.GetOption(jma);
             }
             return "";
         }
@@ -558,7 +558,7 @@ namespace ODataProvider
             NotifyProgress(processedLength, num2);
         }
 
-        public override void ReportMessage(int num, string str)
+        public override void ReportError(int num, string str)
         {
             var flag1 = ProgressListener != null;
             if (flag1)

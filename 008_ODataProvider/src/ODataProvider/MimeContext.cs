@@ -54,6 +54,9 @@ namespace ODataProvider
 		/// <summary>The text encoding.</summary>
 		public Encoding GetTextEncoding() { return this.encoding; }
 
+		/// <summary>The name of the text encoding.</summary>
+		public string GetEncoding() { return this.encoding.WebName; }
+
 		/// <summary>Whether the components use only FIPS-compliant algorithms (the UseFIPSCompliantAPI setting, for every component).</summary>
 		protected internal static bool dxd;
 
