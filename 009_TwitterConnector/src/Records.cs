@@ -62,8 +62,8 @@ namespace Twitter.Connector
         }
 
         /// <summary>
-        /// The first value under name, or "" when there is none; "name#n" is the n-th value
-        /// (1-based).
+        /// The first value under name, or "" when there is none (null for a named item of a
+        /// script context, as its callers test); "name#n" is the n-th value (1-based).
         /// </summary>
         public string h(string name)
         {
@@ -72,7 +72,7 @@ namespace Twitter.Connector
             string value = hash > 0 && int.TryParse(name.Substring(hash + 1), out n) && n > 0
                 ? Find(name.Substring(0, hash), n - 1)
                 : Find(name, 0);
-            return value ?? "";
+            return value ?? (r == null ? "" : null);
         }
 
         /// <summary>Adds every given value, replacing values of the same names.</summary>

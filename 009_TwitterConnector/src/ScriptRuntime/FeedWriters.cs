@@ -55,18 +55,16 @@ namespace Twitter.Connector
         {
             Item output = context.PeekOutput();
             ApiClient = context.GetInput() ?? new Item();
-            R = output.h("odata:link");
+            R = output.h("odata:link") ?? "";
             if (R.Length > 0 && !R.EndsWith("/"))
                 R += "/";
-            if (output.h("odata:namespace").Length > 0)
+            if (!Helpers.X(output.h("odata:namespace")))
                 bmu = output.h("odata:namespace");
-            bmv = output.h("odata:name");
+            bmv = output.h("odata:name") ?? "";
             bmx = bmv;
             W = StringHelper2.V(output.h("odata:entry"), "true");
-            int version;
-            if (int.TryParse(output.h("odata:version"), out version))
-                r = version;
-            string select = ApiClient.h("odata:select");
+            ReadVersion(context);
+            string select = ApiClient.h("odata:select") ?? "";
             if (select.Length > 0)
             {
                 bnc = false;
@@ -74,7 +72,7 @@ namespace Twitter.Connector
                     if (column.Trim().Length > 0)
                         bna.E(column.Trim(), new kJ(column.Trim(), "string"));
             }
-            string expand = ApiClient.h("odata:expand");
+            string expand = ApiClient.h("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
                     D.E(table.Trim(), table.Trim());
@@ -127,7 +125,7 @@ namespace Twitter.Connector
         {
             C = new TextBuilder();
             string key = row.h("odata:key");
-            if (key.Length > 0)
+            if (!Helpers.X(key))
                 C.Ft("(").Ft(key).Ft(")");
         }
 
@@ -141,7 +139,7 @@ namespace Twitter.Connector
         protected internal string U(ExecutionContext context)
         {
             string token = context.PeekOutput().h("odata:skiptoken");
-            return token.Length == 0 ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
+            return Helpers.X(token) ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
         }
 
         private void Start(ExecutionContext context, Item row)
@@ -201,6 +199,8 @@ namespace Twitter.Connector
 
         public void Is(ExecutionContext context, Item item)
         {
+            if (!bms)
+                ReadVersion(context);
             WriteResourceEntry(context, item);
         }
 

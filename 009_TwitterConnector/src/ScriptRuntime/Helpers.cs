@@ -191,7 +191,7 @@ namespace Twitter.Connector
             return Uri.UnescapeDataString(value);
         }
 
-        /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name.</summary>
+        /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name. u is the name without #, w as written.</summary>
         public static KnownAttribute hV(string name)
         {
             if (X(name) || !Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_:.\\-]*#?$|^[A-Za-z0-9_:.\\-]*\\*[A-Za-z0-9_:.\\-*]*$"))
@@ -200,12 +200,12 @@ namespace Twitter.Connector
             attribute.t = name.IndexOf('*') >= 0;
             attribute.bls = !attribute.t && name.EndsWith("#");
             attribute.u = attribute.bls ? name.Substring(0, name.Length - 1) : name;
-            attribute.w = attribute.bls ? name : name + "#";
+            attribute.w = name;
             return attribute;
         }
     }
 
-    /// <summary>An attribute name read by Helpers.hV: u the plain name, w the all-values name, bls all values, t a pattern.</summary>
+    /// <summary>An attribute name read by Helpers.hV: u the name without #, w the name as written, bls all values (#), t a pattern.</summary>
     internal sealed class KnownAttribute
     {
         internal string u;

@@ -32,6 +32,14 @@ namespace Twitter.Connector
         /// <summary>The OData version of the request.</summary>
         internal int r = L;
 
+        /// <summary>The OData version the context's output item names (odata:version), if any.</summary>
+        protected void ReadVersion(ExecutionContext context)
+        {
+            int version;
+            if (int.TryParse(context.PeekOutput().h("odata:version"), out version))
+                r = version;
+        }
+
         /// <summary>Writes the text held so far to the response and empties it.</summary>
         protected internal void WW(ExecutionContext context)
         {
