@@ -96,6 +96,12 @@ namespace ODataProvider
 		/// <summary>Whether the name stands in the store.</summary>
 		public static bool Contains(this NameValueStore store, string name) { return store.ContainsKey(name); }
 
+		// A key given as an object (the OAuth client's parameter maps): its text.
+		public static bool ContainsKey(this NameValueStore store, object key) { return key != null && store.ContainsKey(key.ToString()); }
+		public static object r(this NameValueStore store, object key) { return key == null ? null : store.r(key.ToString()); }
+		public static void Add(this ItemCollection<string> list, object value) { list.Add(value == null ? null : value.ToString()); }
+		public static bool Contains(this ItemCollection<string> list, object value) { return list.Contains(value == null ? null : value.ToString()); }
+
 		/// <summary>The entries of the list.</summary>
 		public static ColumnEnumerator<T> b<T>(this ValueList<T> list) { return new ColumnEnumerator<T>(list); }
 	}

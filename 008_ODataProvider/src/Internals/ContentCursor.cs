@@ -76,6 +76,36 @@ namespace ODataProvider
 			this.path = value;
 		}
 
+		/// <summary>Drops the document read.</summary>
+		public void V()
+		{
+			this.root = this.current = null;
+			this.path = "/";
+		}
+
+		/// <summary>Whether the document is kept to be walked (it always is).</summary>
+		public void M(bool value) { }
+
+		/// <summary>A setting of the reader ("name=value"); none changes how it reads.</summary>
+		public string V(string setting) { return ""; }
+
+		/// <summary>The path segment of the current element's child at the index (0 is the first).</summary>
+		public string a(int index) { return "[" + (index + 1) + "]"; }
+
+		/// <summary>The type of the current element's value: OBJECT, ARRAY, STRING, NUMBER, NULL or BOOLEAN.</summary>
+		public string W()
+		{
+			switch (this.current.Type)
+			{
+				case 1: return "OBJECT";
+				case 2: return "ARRAY";
+				case 3: return "STRING";
+				case 5: return "NULL";
+				case 6: return "BOOLEAN";
+				default: return "NUMBER";
+			}
+		}
+
 		/// <summary>The path of the current element.</summary>
 		public string E() { return this.path; }
 

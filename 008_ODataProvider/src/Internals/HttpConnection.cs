@@ -867,6 +867,28 @@ namespace ODataProvider
 		/// <summary>The text percent-encoded (RFC 3986: all but the unreserved characters).</summary>
 		public static string Gm(string text) { return text == null ? null : Uri.EscapeDataString(text); }
 
+		/// <summary>Copies the values of one item into another (keeping values already there when asked).</summary>
+		public static void jL(BuilderState from, BuilderState to, bool keepExisting)
+		{
+			foreach (string name in from.Dw())
+			{
+				if (keepExisting && to.DM(name) > 0) continue;
+				to.Dy(name);
+				foreach (string value in from.Do(name)) to.AH(name, value);
+			}
+		}
+
+		private static readonly Random nonces = new Random();
+
+		/// <summary>A new nonce (random digits).</summary>
+		public static string i()
+		{
+			lock (nonces) return nonces.Next().ToString() + nonces.Next().ToString();
+		}
+
+		/// <summary>The text percent-encoded (RFC 3986) when asked, else as it is.</summary>
+		public static string sd(string text, bool encode) { return encode ? Gm(text) : text; }
+
 		/// <summary>The values of the item whose names match the pattern ("param:*"), under the rest of their names.</summary>
 		public static NameValueStore UZ(BuilderState item, string pattern)
 		{
@@ -999,6 +1021,13 @@ namespace ODataProvider
 
 		/// <summary>The body of the last response as UTF-8 text.</summary>
 		public string N() { return Encoding.UTF8.GetString(this.body.ToArray()); }
+
+		/// <summary>The body of the response to the request, sent with the method, as UTF-8 text.</summary>
+		public string N(HttpRequestHandler handler, string method)
+		{
+			this.h(handler, method);
+			return this.N();
+		}
 
 		public void OnData(int direction, long total, int kind, byte[] data)
 		{

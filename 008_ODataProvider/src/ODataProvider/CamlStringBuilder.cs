@@ -14,6 +14,12 @@ namespace ODataProvider
 		/// <summary>Appends the number.</summary>
 		public CamlStringBuilder vQ(int value) { return this.vQ(value.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
 
+		/// <summary>Appends the character.</summary>
+		public CamlStringBuilder vQ(char value) { return this.vQ(value.ToString()); }
+
+		/// <summary>Appends the value's text.</summary>
+		public CamlStringBuilder vQ(object value) { return this.vQ(value == null ? null : System.Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)); }
+
 		/// <summary>Cuts the text to the length.</summary>
 		public void V(int length) { this.text.SetLength(length); }
 

@@ -241,6 +241,9 @@ namespace ODataProvider
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool a(string text) { return string.IsNullOrEmpty(text); }
 
+		/// <summary>The builder's text from the start up to the end.</summary>
+		public static string b(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
+
 		/// <summary>The text from the start, under the name the list item listing (ListItemsActivity) calls.</summary>
 		public static string substring(string text, int start) { return text.Substring(start); }
 
