@@ -14,7 +14,7 @@ namespace SharePoint.Tests
     {
         private readonly HttpListener listener = new HttpListener();
         private readonly string url;
-        private string lastBody, lastAuthorization, lastMethod;
+        private string lastBody, lastAuthorization, lastMethod, lastContentType;
 
         public RestHttpTests()
         {
@@ -44,6 +44,7 @@ namespace SharePoint.Tests
                 }
                 lastAuthorization = authorization;
                 lastMethod = context.Request.HttpMethod;
+                lastContentType = context.Request.ContentType;
                 lastBody = new StreamReader(context.Request.InputStream).ReadToEnd();
                 byte[] answer;
                 if (context.Request.Url.AbsolutePath == "/_api/web/lists")
@@ -65,25 +66,28 @@ namespace SharePoint.Tests
 
         public void Dispose() { listener.Close(); }
 
-        private HttpRequestHandler Handler(string path)
+        private HttpRequest Request(string path)
         {
             BuilderState item = new BuilderState();
             item.AI("url", url + path);
             item.AI("user", "alice");
             item.AI("password", "secret");
             item.AI("authscheme", "BASIC");
-            return new HttpRequestHandler(new HttpRequest(item));
+            return new HttpRequest(item);
         }
 
         [Fact]
-        public void PostSendsFormFieldsWithCredentialsAndReadsTheResponse()
+        public void PostSendsTheBodyWithCredentialsAndReadsTheResponse()
         {
-            HttpRequestHandler handler = Handler("_api/web/lists");
-            handler.AddFormField("name", "a b");
+            HttpRequest request = Request("_api/web/lists");
+            request.lJ("application/json");
+            HttpRequestHandler handler = new HttpRequestHandler(request);
+            handler.SetRequestBody("{\"Title\":\"a b\"}");
             byte[] body = new Cr().h(handler, "post");
 
             Assert.Equal("POST", lastMethod);
-            Assert.Equal("name=a%20b", lastBody);
+            Assert.Equal("application/json", lastContentType);
+            Assert.Equal("{\"Title\":\"a b\"}", lastBody);
             Assert.Equal("Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes("alice:secret")), lastAuthorization);
             Assert.Equal(200, handler.GetStatusCode());
             Assert.Contains("\"Title\":\"Tasks\"", Encoding.UTF8.GetString(body));
@@ -94,7 +98,7 @@ namespace SharePoint.Tests
         [Fact]
         public void AnErrorStatusGivesTheServersMessage()
         {
-            HttpRequestHandler handler = Handler("_api/web/lists/GetByTitle('Nope')");
+            HttpRequestHandler handler = new HttpRequestHandler(Request("_api/web/lists/GetByTitle('Nope')"));
             CompileException error = Assert.ThrowsAny<CompileException>(() => new Cr().h(handler, "get"));
             Assert.Equal("404", error.G());
             Assert.Equal("List 'Nope' does not exist.", error.Message);

@@ -66,8 +66,11 @@ namespace ODataProvider
 		public void iO(string value) { this.url = value; }
 
 		/// <summary>The content type of the body.</summary>
-		public string T() { return this.contentType; }
+		public string Y() { return this.contentType; }
 		public void lJ(string value) { this.contentType = value; }
+
+		/// <summary>How form fields are sent: URL (urlencoded, the default), MULTIPARTFORMDATA, or QUERYSTRING (in the URL of a GET).</summary>
+		public string T() { return Get("formencoding"); }
 
 		/// <summary>The Authorization header.</summary>
 		public string b() { return this.authorization; }
@@ -186,8 +189,6 @@ namespace ODataProvider
 		public string Mc() { return Get("ifmodifiedsince"); }
 		/// <summary>The byte range asked for.</summary>
 		public string eU() { return Get("range"); }
-		/// <summary>The Accept header.</summary>
-		public string Y() { return Get("accept"); }
 		/// <summary>The referer.</summary>
 		public string ML() { return Get("referer"); }
 		/// <summary>The local host the connection binds to.</summary>
