@@ -329,6 +329,10 @@ namespace GoogleSheets
 		{
 			inputStream = stream;
 		}
+		public void SetOutputStream(IStream stream)
+		{
+			outputStream = stream;
+		}
 		protected internal override string ApplySetting(RequestArguments args)
 		{
 			bool flag = !args.p("CloseInputStreamAfterProcessing");

@@ -30,6 +30,21 @@ namespace GoogleSheets {
 		public void re(byte[] data) { Write(data); }
 		public void PS(byte[] data, int offset, int length) { WriteRange(data, offset, length); }
 		public void rZ() { Close(); }
+		/// <summary>Reads into part of a buffer (PQ), skips so many bytes (rJ).</summary>
+		public virtual int PQ(byte[] buffer, int offset, int count) {
+			byte[] part = new byte[count];
+			int read = ro(part);
+			if (read > 0) Array.Copy(part, 0, buffer, offset, read);
+			return read;
+		}
+		public virtual void rJ(long count) {
+			byte[] skip = new byte[8192];
+			while (count > 0) {
+				int read = ro(count >= skip.Length ? skip : new byte[count]);
+				if (read <= 0) break;
+				count -= read;
+			}
+		}
 		public void Gc() { Flush(); }
 		public override void WriteRange(byte[] data, int offset, int length) { throw new IOException("The stream cannot be written."); }
 	}
@@ -40,6 +55,7 @@ namespace GoogleSheets {
 		public FileReadStream(string path) { file = new FileStream(path, FileMode.Open, FileAccess.Read); }
 		public override int ro(byte[] buffer) { return file.Read(buffer, 0, buffer.Length); }
 		public override long ro() { return file.Length; }
+		public override void rJ(long count) { file.Seek(count, SeekOrigin.Current); }
 		public override void Close() { file.Close(); }
 	}
 
@@ -76,6 +92,9 @@ namespace GoogleSheets {
 	/// <summary>A byte list: appended to (W, n, F), cut at the front (g(count)), emptied (g()), read whole (W()) or from a place (y).</summary>
 	internal sealed class ByteBuffer {
 		private readonly MemoryStream data = new MemoryStream();
+		/// <summary>Replaces the bytes (R); E gives them (as W()).</summary>
+		public void R(byte[] bytes) { g(); if (bytes != null) data.Write(bytes, 0, bytes.Length); }
+		public byte[] E() { return data.ToArray(); }
 		public void g() { data.SetLength(0); }
 		public void g(int count) {
 			byte[] rest = y(Math.Min(count, (int)data.Length));
@@ -185,7 +204,7 @@ namespace GoogleSheets {
 				case "rc2": return RC2.Create();
 				case "rijndael": return Rijndael.Create();
 				case "idea": return new BcSymmetricAlgorithm(() => new IdeaEngine(), 64, 128, 128, 128);
-				case "blowfish": return new BcSymmetricAlgorithm(() => new BlowfishEngine(), 64, 32, 448, 128);
+				case "blowfish": return new BcSymmetricAlgorithm(() => new BlowfishEngine(), 64, 32, 448, 448);
 				case "twofish": return new BcSymmetricAlgorithm(() => new TwofishEngine(), 128, 64, 256, 256);
 				case "cast5": return new BcSymmetricAlgorithm(() => new Cast5Engine(), 64, 40, 128, 128);
 				case "rc4": return new BcStreamAlgorithm(false);
@@ -306,7 +325,7 @@ namespace GoogleSheets {
 			FeedbackSizeValue = BlockSizeValue;
 			LegalBlockSizesValue = new KeySizes[] { new KeySizes(BlockSizeValue, BlockSizeValue, 0) };
 			LegalKeySizesValue = chacha ? new KeySizes[] { new KeySizes(256, 256, 0) } : new KeySizes[] { new KeySizes(40, 2048, 8) };
-			KeySizeValue = chacha ? 256 : 128;
+			KeySizeValue = chacha ? 256 : 2048;
 			ModeValue = CipherMode.ECB;
 			PaddingValue = PaddingMode.None;
 		}
@@ -654,6 +673,9 @@ namespace GoogleSheets {
 		public void u(byte[] value) { salt = value ?? new byte[0]; }
 		public void p(string name) { algorithm = name; }
 		public void E(string value) { password = value ?? ""; }
+
+		/// <summary>The same derivation (the Drive client's name; the flag is not used).</summary>
+		public void u(int iterations, byte[] key, byte[] iv, bool flag) { h(iterations, key, iv); }
 
 		public void h(int iterations, byte[] key, byte[] iv) {
 			byte[] secret = System.Text.Encoding.UTF8.GetBytes(password);

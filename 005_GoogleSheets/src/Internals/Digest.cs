@@ -13,6 +13,7 @@ namespace GoogleSheets {
 		/// <summary>An I/O failure as a protocol error (code 611).</summary>
 		public ApiException2(Exception inner) : base(inner == null ? "" : inner.Message, inner) { this.code = 611; }
 		public int GetCode() { return code; }
+		public int L() { return code; }
 		public string GetMessageText() { return Message; }
 		/// <summary>The message of an exception.</summary>
 		public static string A(Exception e) { return e == null ? "" : e.Message; }
@@ -68,6 +69,13 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Whether an encoding of that name is known.</summary>
+		/// <summary>Bytes as text, one character a byte (a raw log).</summary>
+		public static string RA(byte[] data) {
+			StringBuilder text = new StringBuilder();
+			foreach (byte b in data ?? new byte[0]) text.Append((char)b);
+			return text.ToString();
+		}
+
 		public static bool RV(string name) {
 			try { Encoding.GetEncoding(name); return true; } catch (ArgumentException) { return false; }
 		}
@@ -125,7 +133,7 @@ namespace GoogleSheets {
 	/// A transform engine (the SASL digest authenticator): v(n) picks the transform, C and s encode
 	/// bytes (u gives the result), E and L decode (v() gives the result).
 	/// </summary>
-	internal sealed class DigestEngine {
+	internal class DigestEngine {
 		private int transform;
 		private byte[] input = new byte[0];
 		private byte[] output = new byte[0];

@@ -69,7 +69,7 @@ namespace GoogleSheets {
 	/// <summary>
 	/// The engine of the JSON component (StructuredWriter): it reads a document given in pieces
 	/// (B) or whole (FY), telling its owner of each start, end, name and value, and keeps it to be
-	/// walked by path ("/json/files/[2]/name": Fb sets it, FQ tests it): XElement qS, XParent qr,
+	/// walked by path ("/json/files/[2]/name": Fb sets it, FQ moves to it when it is there): XElement qS, XParent qr,
 	/// XSubTree qm, XText qJ, XChildren qa, the path's steps qd. Its options (cache the content, raw
 	/// strings, extra characters, events on brackets, zero-based paths, the name stack, the input
 	/// format, the string options, the record delimiters, the path notation, events for XML) are kept
@@ -155,7 +155,15 @@ namespace GoogleSheets {
 			trail.AddRange(found);
 			path = PathOf(trail);
 		}
-		public bool FQ(string value) { return Resolve(value) != null; }
+		/// <summary>Moves to the path when it names an element (true), else stays (false).</summary>
+		public bool FQ(string value) {
+			List<KeyValuePair<string, object>> found = Resolve(value);
+			if (found == null) return false;
+			trail.Clear();
+			trail.AddRange(found);
+			path = PathOf(trail);
+			return true;
+		}
 		public bool FF(string value) { return FQ(value); }
 
 		/// <summary>The current element's name, its parent's, its JSON, its text.</summary>

@@ -84,6 +84,27 @@ namespace GoogleSheets {
 			}
 			value = text.Append(format).ToString();
 		}
+		/// <summary>
+		/// The Drive client's names: q adds a character, Nd text escaped for a URL, t and E a number;
+		/// Nj finds a character, NE whether text is in it, y whether it ends with text; C keeps the
+		/// part from start to end, O drops so many characters from the front; h trims; g reads it as a
+		/// whole number (0 when it is none).
+		/// </summary>
+		public void q(char c) { value += c; }
+		public void Nd(string text) { value += Uri.EscapeDataString(text ?? ""); }
+		public void t(long number) { value += number.ToString(System.Globalization.CultureInfo.InvariantCulture); }
+		public void E(int number) { value += number.ToString(System.Globalization.CultureInfo.InvariantCulture); }
+		public int Nj(char c) { return value.IndexOf(c); }
+		public bool NE(string text) { return value.IndexOf(text ?? "", StringComparison.Ordinal) >= 0; }
+		public bool y(string text) { return value.EndsWith(text ?? "", StringComparison.Ordinal); }
+		public void C(int start, int end) {
+			if (end < start || end > value.Length) end = value.Length;
+			value = start >= value.Length ? "" : value.Substring(start, end - start);
+		}
+		public void O(int count) { value = count >= value.Length ? "" : value.Substring(count); }
+		public void h() { value = value.Trim(); }
+		public long g() { long number; return long.TryParse(value.Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : 0L; }
+
 		private static string Latin1(byte[] bytes, int length) {
 			StringBuilder text = new StringBuilder(length);
 			for (int i = 0; i < length; i++) text.Append((char)bytes[i]);

@@ -20,6 +20,10 @@ namespace GoogleSheets {
 		public void q(string name) { SetOutputEncoding(name); }
 		public Encoding E() { return input; }
 		public string g() { return output.WebName; }
+		/// <summary>The Drive client's names: X the bytes of text, F the text of bytes.</summary>
+		public byte[] X(string text) { return GetBytes(text ?? ""); }
+		public string F(byte[] data) { return input.GetString(data); }
+		public string F(byte[] data, int offset, int count) { return input.GetString(data, offset, count); }
 	}
 
 	/// <summary>A configuration setting given as name=value (or asked for by name): IsName, IsGet and the value read as text, flag or number.</summary>
@@ -27,12 +31,20 @@ namespace GoogleSheets {
 		private readonly string name;
 		private readonly string value;
 		private readonly bool get;
+		private readonly int index = -1;
 		public RequestArguments(string setting) {
 			int eq = setting.IndexOf('=');
 			get = eq < 0;
 			name = (get ? setting : setting.Substring(0, eq)).Trim();
 			value = get ? null : setting.Substring(eq + 1).Trim().Trim('"');
+			int open = name.IndexOf('[');
+			if (open > 0 && name.EndsWith("]")) {
+				int.TryParse(name.Substring(open + 1, name.Length - open - 2), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out index);
+				name = name.Substring(0, open);
+			}
 		}
+		/// <summary>The index a setting's name gives (Name[2]), -1 when none.</summary>
+		public int K() { return index; }
 		public bool IsName(string other) { return string.Equals(name, other, StringComparison.OrdinalIgnoreCase); }
 		public bool IsGet() { return get; }
 		public string GetName() { return name; }
