@@ -527,7 +527,9 @@ namespace ODataProvider
 				request.Credentials = cache;
 				request.PreAuthenticate = this.authScheme == 0;
 			}
+			string configured;
 			if (this.authorization.Length > 0) request.Headers["Authorization"] = this.authorization;
+			else if (this.config.TryGetValue("Authorization", out configured) && configured.Length > 0) request.Headers["Authorization"] = configured;
 			StringBuilder cookieText = new StringBuilder(this.cookies);
 			foreach (KeyValuePair<string, string> cookie in this.cookieList)
 				cookieText.Append(cookieText.Length > 0 ? "; " : "").Append(cookie.Key).Append('=').Append(cookie.Value);
