@@ -27,7 +27,7 @@ namespace GoogleSheets {
 
 	/// <summary>One piece of markup read by XmlPushTokenizer.</summary>
 	internal sealed class XmlToken {
-		public const int Text = 0, Start = 1, End = 2, Comment = 3, CData = 4, Instruction = 5, Declaration = 6;
+		public const int Text = 0, Start = 1, End = 2, Comment = 3, CharacterData = 4, Instruction = 5, Declaration = 6;
 		public int Kind;
 		public string Raw;
 		public string Name;
@@ -56,7 +56,7 @@ namespace GoogleSheets {
 				return Take(lt < 0 ? text.Length : lt, XmlToken.Text);
 			}
 			if (text.StartsWith("<!--")) return Until(text, "-->", XmlToken.Comment);
-			if (text.StartsWith("<![CDATA[")) return Until(text, "]]>", XmlToken.CData);
+			if (text.StartsWith("<![CDATA[")) return Until(text, "]]>", XmlToken.CharacterData);
 			if (text.StartsWith("<?")) return Until(text, "?>", XmlToken.Instruction);
 			if (text.StartsWith("<!")) return Until(text, ">", XmlToken.Declaration);
 			char quote = '\0';
@@ -256,7 +256,7 @@ namespace GoogleSheets {
 						break;
 					case XmlToken.End: owner.AppendHtmlCloseTag("", Prefix(token.Name), Local(token.Name), false); break;
 					case XmlToken.Comment: owner.AppendComment(token.Raw.Substring(4, token.Raw.Length - 7)); break;
-					case XmlToken.CData: owner.AppendEvdeFen("CDATA", token.Raw.Substring(9, token.Raw.Length - 12)); break;
+					case XmlToken.CharacterData: owner.AppendEvdeFen("CDATA", token.Raw.Substring(9, token.Raw.Length - 12)); break;
 					case XmlToken.Instruction: owner.AppendProcessingInstruction(token.Raw.Substring(2, token.Raw.Length - 4)); break;
 					case XmlToken.Declaration: owner.AppendDeclaration(token.Raw.Substring(2, token.Raw.Length - 3)); break;
 				}
