@@ -111,7 +111,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>"twitteradoOperation" -> the type registered under the key ending in TWITTERADOOPS.OPERATION.</summary>
-        private static ICommand Operation(string op)
+        internal static ICommand Operation(string op)
         {
             string name = op.StartsWith("twitterado", StringComparison.OrdinalIgnoreCase) ? op.Substring("twitterado".Length) : op;
             string suffix = "TWITTERADOOPS." + name.ToUpperInvariant();

@@ -141,13 +141,23 @@ namespace Twitter.Connector
         private readonly List<ExecutionContext2> rows = new List<ExecutionContext2>();
         private ExecutionContext2 output = new RecordAdapter();
 
-        /// <summary>The context of a script: its input item, its rows handed to the script's callback.</summary>
+        /// <summary>
+        /// The context of a script: its input item, its rows handed to the script's callback, and
+        /// the objects the part's operations read (connection, state store, query, parameters).
+        /// </summary>
         public ContextWrapper(ExecutionContext context)
             : this(ToRecord(context.GetInput()), new CallbackReceiver(context))
         {
+            foreach (string name in ObjectNames)
+                if (context.GetObject(name) != null)
+                    SetObject(name, context.GetObject(name));
         }
 
-        private static ExecutionContext2 ToRecord(Item item)
+        /// <summary>The objects of a run the part's operations read (LR).</summary>
+        internal static readonly string[] ObjectNames = { "connection", "statestore", "query", "parameters" };
+
+        /// <summary>An item as the record an operation reads its inputs from.</summary>
+        internal static ExecutionContext2 ToRecord(Item item)
         {
             ExecutionContext2 record = item as ExecutionContext2;
             if (record == null && item != null)

@@ -47,7 +47,7 @@ namespace Twitter.Connector
         internal ItemBag D = new ItemBag();
         /// <summary>The key of the current entry, as it follows the set's address.</summary>
         internal TextBuilder C = new TextBuilder();
-        /// <summary>The operation whose outputs are written (a service operation's result).</summary>
+        /// <summary>The operation whose outputs are written (a service operation's result), set by the caller.</summary>
         internal ServiceOperation bmw = null;
         private bool started = false;
 
@@ -76,7 +76,6 @@ namespace Twitter.Connector
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
                     D.E(table.Trim(), table.Trim());
-            bmw = context.GetObject("odata:operation") as ServiceOperation;
         }
 
         protected internal virtual bool CanWriteNested()
@@ -166,7 +165,7 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             BeginEntry(context, error);
-            F.Ft(JsonEscaper.X(ErrorFormatter.r(error)));
+            F.Ft("{\"error\":{\"message\":\"").Ft(JsonEscaper.X(ErrorFormatter.r(error))).Ft("\"}}");
             WW(context);
         }
 

@@ -45,10 +45,10 @@ namespace Twitter.Connector
             return key;
         }
 
-        /// <summary>The operation a script name stands for: that needs the script compiler.</summary>
+        /// <summary>What a name stands for: the part's operation registered under it (as a schema script's call finds it).</summary>
         public static ItemAction o(ExecutionContext context, string prefix, string name)
         {
-            throw new NotSupportedException("Running the script operation '" + name + "' needs the script server's compiler, which is not part of this provider.");
+            return new ServiceAction(BaseDataAccess.Operation(name));
         }
 
         /// <summary>Text escaped for XML.</summary>

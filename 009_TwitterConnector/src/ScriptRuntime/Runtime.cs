@@ -1,7 +1,9 @@
 // Stand-in for the script server runtime that isn't in the first commit: the engine a script
 // context (ExecutionContext) is made from, its stacks, options, response body and data source,
 // and the registry, pipelines and actions that would compile and run scripts. What holds or
-// passes data does so; what would compile or run a script refuses (NotSupportedException).
+// passes data does so; an operation called by name runs the part's operation of that name (as
+// BaseDataAccess runs a schema script's call step); what would compile or run a script refuses
+// (NotSupportedException).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -115,7 +117,7 @@ namespace Twitter.Connector
         internal string I;
     }
 
-    /// <summary>Named values a script reads (yv).</summary>
+    /// <summary>Named values a script reads (yv): the connection and state store its operations run on, ...</summary>
     internal class DataSource
     {
         private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -176,12 +178,21 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Runs a named script operation (m): that needs the compiler.</summary>
+    /// <summary>
+    /// Calls an operation by name (m), as a schema script's mirorel:call does (BaseDataAccess):
+    /// the operation registered under the name runs on the input and the data source's objects
+    /// (connection, state store, ...), its rows go to the receiver.
+    /// </summary>
     internal class xmz
     {
         public void m(string name, Item input, IRowReceiver receiver, Item output, Item meta, DataSource source)
         {
-            throw new NotSupportedException("Calling the script operation '" + name + "' needs the script server's compiler, which is not part of this provider.");
+            ICommand command = BaseDataAccess.Operation(name);
+            ContextWrapper call = new ContextWrapper(ContextWrapper.ToRecord(input), receiver);
+            foreach (string objectName in ContextWrapper.ObjectNames)
+                if (source != null && source.yv(objectName) != null)
+                    call.SetObject(objectName, source.yv(objectName));
+            command.Execute(call);
         }
     }
 
@@ -269,7 +280,7 @@ namespace Twitter.Connector
     {
     }
 
-    /// <summary>Finds compiled services, templates, functions, handlers, sources and definitions by name: they come from the compiler.</summary>
+    /// <summary>Finds compiled services, templates, functions, handlers and definitions by name (they come from the compiler), and the part's operations (l).</summary>
     internal sealed class ServiceRegistry
     {
         private static NotSupportedException Refuse(string what, string name)
@@ -297,9 +308,10 @@ namespace Twitter.Connector
             throw Refuse("handler", name);
         }
 
+        /// <summary>The operation registered under a name (as mirorel:call finds it).</summary>
         public ICommand l(string name, ExecutionContext context)
         {
-            throw Refuse("source", name);
+            return BaseDataAccess.Operation(name);
         }
 
         public DefinitionObject J(string name, ExecutionContext context)
