@@ -174,12 +174,14 @@ namespace Twitter.Connector
     /// <summary>
     /// Reads an info block's markup (&lt;api:info ...&gt;&lt;input .../&gt;&lt;attr .../&gt;&lt;/api:info&gt;):
     /// each element becomes the current definition (cda) with its attributes, and is handed to the
-    /// handler by its local name.
+    /// handler by its local name. Other keywords are passed over when only the info block is read
+    /// (h), else refused: running them is the script server's.
     /// </summary>
     internal sealed class InfoParser
     {
         private static readonly Regex Tag = new Regex("<(/?)([\\w:.\\-]+)((?:\\s+[\\w:.\\-#@*]+\\s*=\\s*(?:\"[^\"]*\"|'[^']*'))*)\\s*(/?)>", RegexOptions.Singleline);
         private static readonly Regex Attribute = new Regex("([\\w:.\\-#@*]+)\\s*=\\s*(?:\"([^\"]*)\"|'([^']*)')", RegexOptions.Singleline);
+        private static readonly string[] MetaElements = { "info", "input", "attr", "ns", "output" };
         private readonly ServiceBase handler;
         private readonly ServiceBase listener;
         private bool metaOnly;
@@ -192,7 +194,7 @@ namespace Twitter.Connector
             this.listener = listener;
         }
 
-        /// <summary>Reads only the info block's elements (no script around them).</summary>
+        /// <summary>Reads only the info block's elements (the script's other keywords are passed over).</summary>
         public void h(bool metaOnly)
         {
             this.metaOnly = metaOnly;
@@ -217,8 +219,10 @@ namespace Twitter.Connector
                     string value = System.Net.WebUtility.HtmlDecode(a.Groups[2].Success ? a.Groups[2].Value : a.Groups[3].Value);
                     cda.W.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
                 }
-                if (local == "info" || local == "input" || local == "attr" || local == "output" || !metaOnly)
+                if (Array.IndexOf(MetaElements, local) >= 0)
                     handler.ReadMetaElements(prefix, local, "", m.Groups[4].Value == "/");
+                else if (!metaOnly)
+                    throw new NotSupportedException("The keyword '" + qualified + "' is run by the script server, which is not part of this provider.");
             }
         }
     }
