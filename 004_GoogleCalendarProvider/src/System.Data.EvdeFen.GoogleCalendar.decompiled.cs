@@ -36,6 +36,16 @@ namespace GoogleCalendarProvider
 			return this.inner;
 		}
 
+		/// <summary>Renews the inner layer's connection (Reconnector.p); with no inner layer there is nothing to renew.</summary>
+		public void p(ReconnectMode mode)
+		{
+			if (this.inner != null)
+			{
+				this.inner.Disconnect();
+				this.inner.Connect();
+			}
+		}
+
 		public int GetIsolationLevel()
 		{
 			if (this.recovery != null)

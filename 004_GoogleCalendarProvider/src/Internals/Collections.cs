@@ -114,6 +114,7 @@ namespace GoogleCalendarProvider {
 	internal class ObjectDictionary : Hashtable {
 		public ObjectDictionary() { }
 		public void put(object key, object value) { this[key] = value; }
+		public void Put(object key, object value) { this[key] = value; }
 		public object get(object key) { return this[key]; }
 		public int size() { return Count; }
 		public void H(object key, object value) { this[key] = value; }
@@ -135,6 +136,8 @@ namespace GoogleCalendarProvider {
 		public void D(int n) { sb.Length = n; }
 		public TextBuffer append(object o) { sb.Append(o); return this; }
 		public TextBuffer Eh(object o) { sb.Append(o); return this; }
+		public TextBuffer Append(object o) { sb.Append(o); return this; }
+		public int Length() { return sb.Length; }
 		public int J() { return sb.Length; }
 		public int length() { return sb.Length; }
 		public void setLength(int n) { sb.Length = n; }

@@ -361,11 +361,11 @@ namespace GoogleCalendarProvider {
 	/// the column's type; at most the connection's row limit. For INSERT, UPDATE and DELETE it
 	/// only carries the number of rows affected.
 	/// </summary>
-	internal class ResultSetWriter : IResultSet, RowCountResultSet {
-		private readonly SimpleList<HttpHeaderSet> rows;
-		private readonly ColumnInfo[] metadata;
-		private readonly int rowLimit;
-		private readonly int rowsAffected;
+	internal partial class ResultSetWriter : IResultSet, RowCountResultSet {
+		private SimpleList<HttpHeaderSet> rows;
+		private ColumnInfo[] metadata;
+		private int rowLimit;
+		private int rowsAffected;
 		private int position = -1;
 
 		public ResultSetWriter(SimpleList<HttpHeaderSet> rows, SqlQueryStatement select, NativeConnection2 connection, ColumnInfoCollection columns) : this(rows, select, connection, columns, -1) { }
@@ -374,6 +374,10 @@ namespace GoogleCalendarProvider {
 			this.rows = rows ?? new SimpleList<HttpHeaderSet>();
 			this.rowsAffected = rowsAffected;
 			this.rowLimit = connection == null ? -1 : connection.RowLimit;
+			metadata = ChooseColumns(select, connection, columns);
+		}
+
+		private static ColumnInfo[] ChooseColumns(SqlQueryStatement select, NativeConnection2 connection, ColumnInfoCollection columns) {
 			if (columns == null && select != null && connection != null) columns = new ColumnInfoCollection(connection.GetColumns(null, null, select.GetTableName()));
 			List<ColumnInfo> chosen = new List<ColumnInfo>();
 			bool all = select == null || select.GetColumns() == null || select.GetColumns().Size() == 0;
@@ -382,7 +386,7 @@ namespace GoogleCalendarProvider {
 				if (all) chosen.AddRange(columns.ToArray());
 				else foreach (SqlColumn c in select.GetColumns()) chosen.Add(columns.ContainsName(c.GetColumnName()));
 			}
-			metadata = chosen.ToArray();
+			return chosen.ToArray();
 		}
 
 		public bool Next() {

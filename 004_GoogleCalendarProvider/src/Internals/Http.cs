@@ -58,13 +58,15 @@ namespace GoogleCalendarProvider {
 	/// When to retry a failed request: the response path and value that mark the error (M, I), how
 	/// often and how long to wait (B, Q) and how the value is matched (S: EQUALS or CONTAINS).
 	/// </summary>
-	internal class RetryRule {
+	internal class RetryRule : Exception {
 		public string Path;
 		public string Value;
 		public int MaxRetries = -1;
 		public int WaitTime = -1;
 		public string Match;
 		public RetryRule(string path) { Path = path; }
+		/// <summary>An error met while a request ran (RetryPolicy.GetErrors).</summary>
+		public RetryRule(Exception error) : base(error.Message, error) { }
 		public void M(string path) { Path = path; }
 		public void I(string value) { Value = value; }
 		public void B(int maxRetries) { MaxRetries = maxRetries; }

@@ -22,6 +22,7 @@ namespace GoogleCalendarProvider {
 	/// <summary>Makes an empty row of a metadata table.</summary>
 	internal static class RowFactory {
 		public static HttpHeaderSet Y() { return new HttpHeaderSet(); }
+		public static HttpHeaderSet CreateRow() { return Y(); }
 	}
 
 	/// <summary>The type name of an engine data type (L).</summary>
@@ -98,7 +99,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>A row whose names are a shared column map and whose values are a list.</summary>
-	internal sealed class ExecutionGate : HttpHeaderSet {
+	internal sealed partial class ExecutionGate : HttpHeaderSet {
 		public ExecutionGate(HttpResponseWriter writer, bool readOnly) {
 			setColumnMap(writer.Source.Map);
 			setValues(writer.Source.Values);
@@ -157,10 +158,11 @@ namespace GoogleCalendarProvider {
 	/// back (a), its batch id (D) and its statement (c); sys_identity reads it.
 	/// </summary>
 	internal sealed class CacheTableWriter {
-		private readonly SqlTable table;
-		private readonly SimpleList<HttpHeaderSet> rows;
-		private readonly string batch;
-		private readonly SqlParser statement;
+		private SqlTable table;
+		private SimpleList<HttpHeaderSet> rows;
+		private string batch;
+		private SqlParser statement;
+		private int affected = -1;
 		public CacheTableWriter(SqlTable table, SimpleList<HttpHeaderSet> rows, string batch, SqlParser statement) {
 			this.table = table; this.rows = rows; this.batch = batch; this.statement = statement;
 		}
@@ -168,6 +170,11 @@ namespace GoogleCalendarProvider {
 		public SimpleList<HttpHeaderSet> a() { return rows; }
 		public string D() { return batch; }
 		public SqlParser c() { return statement; }
+		/// <summary>Keeps a table's result of a batch: the rows and the rows affected (DataAccessBase).</summary>
+		public void Store(SqlTable table, string batch, SimpleList<HttpHeaderSet> rows, int affected) {
+			this.table = table; this.batch = batch; this.rows = rows; this.affected = affected;
+		}
+		public int GetAffectedRows() { return affected; }
 	}
 
 	/// <summary>

@@ -11,7 +11,7 @@ namespace GoogleCalendarProvider {
 	/// or spaces), opens and closes the data-access chain that ProviderConfig builds, answers the
 	/// engine's metadata questions through that chain and writes the log (Logfile, Verbosity).
 	/// </summary>
-	internal abstract class NativeConnection2 : IDataConnection {
+	internal abstract partial class NativeConnection2 : IDataConnection {
 		private readonly ObjectDictionary properties = new ObjectDictionary();
 		private readonly string frameworkName;
 		private IDataAccess dataAccess;

@@ -49,7 +49,7 @@ namespace GoogleCalendarProvider {
 	/// else the row goes to the starting context's rows. A context started by nobody keeps its
 	/// rows in its own list.
 	/// </summary>
-	internal class HttpClientHelper {
+	internal partial class HttpClientHelper {
 		private HttpHeaderSet input;
 		private HttpHeaderSet tableRow = new HttpHeaderSet();
 		private readonly IResultHandler handler;

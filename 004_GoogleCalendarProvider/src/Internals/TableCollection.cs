@@ -50,6 +50,17 @@ namespace GoogleCalendarProvider {
 			return value != null && value.IsParameter();
 		}
 
+		/// <summary>The tokens of a text as written (DataAccessBase reads the third as a CALL's target).</summary>
+		public static string[] Tokenize(SqlTokenizer tokenizer) {
+			SimpleList<string> parts = new SimpleList<string>();
+			while (!tokenizer.EOF()) {
+				SqlToken token = tokenizer.NextToken();
+				if (token == null || token.IsEmpty()) break;
+				parts.Add(token.Value);
+			}
+			return parts.ToArray();
+		}
+
 		public static string[] K(SqlTokenizer tokenizer) {
 			SimpleList<string> parts = new SimpleList<string>();
 			while (!tokenizer.EOF()) {
@@ -67,7 +78,7 @@ namespace GoogleCalendarProvider {
 
 namespace GoogleCalendarProvider {
 	/// <summary>A result set that knows how many rows it holds in all (XP).</summary>
-	internal interface RowCountResultSet {
+	internal interface RowCountResultSet : IResultSet {
 		long XP();
 	}
 }
