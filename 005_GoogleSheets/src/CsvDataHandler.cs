@@ -72,7 +72,7 @@ namespace GoogleSheets
 		/// Called after a read.
 		/// </summary>
 		/// <param name="c"></param>
-		public void CountRow(IRequestContext c)
+		public void xV(IRequestContext c)
 		{
 			// Counts each row read, and the row is then committed to the request.
 			this.Mode++;

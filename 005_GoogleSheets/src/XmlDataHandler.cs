@@ -37,7 +37,7 @@ namespace GoogleSheets
 		{
 			// The check tests for FileSink but the object is cast to IWarningListener, so a
 			// FileSink must also implement that interface.
-			if (a != null && a is FileSink)
+			if (a != null && a is IPagingHandler)
 			{
 				writer.g((IWarningListener)a);
 			}
