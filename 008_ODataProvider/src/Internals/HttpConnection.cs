@@ -861,6 +861,15 @@ namespace ODataProvider
 			else File.WriteAllBytes(file, data ?? new byte[0]);
 		}
 
+		/// <summary>The input as an integer; an input that is not one is an error of the category.</summary>
+		public static int e(CommandArguments args, string name, string category)
+		{
+			int value;
+			if (!int.TryParse((args.DL(name) ?? "").Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value))
+				throw new CompileException(category, "The input '" + name + "' must be an integer: " + args.DL(name));
+			return value;
+		}
+
 		/// <summary>Whether the text holds the part, case ignored or not.</summary>
 		public static bool jW(string text, string part, bool ignoreCase)
 		{
@@ -1088,5 +1097,13 @@ namespace ODataProvider
 		{
 			internal const string u = "/";
 		}
+	}
+}
+
+namespace ODataProvider
+{
+	/// <summary>The base of the protocol requests (RequestBase); its requests name all their members themselves.</summary>
+	internal abstract class ProtocolBase
+	{
 	}
 }
