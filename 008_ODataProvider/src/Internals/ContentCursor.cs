@@ -106,6 +106,27 @@ namespace ODataProvider
 			}
 		}
 
+		/// <summary>Whether the path names an element of the document.</summary>
+		public bool R(string value)
+		{
+			Node keep = this.current;
+			string keepPath = this.path;
+			try
+			{
+				this.Y(value);
+				return true;
+			}
+			catch (CompileException) { return false; }
+			finally
+			{
+				this.current = keep;
+				this.path = keepPath;
+			}
+		}
+
+		/// <summary>The type code of the current element's value (Cqt: 1 object, 2 array, 3 string, 4 number, 5 null, 6 boolean).</summary>
+		public int b() { return this.current.Type; }
+
 		/// <summary>The path of the current element.</summary>
 		public string E() { return this.path; }
 
@@ -213,6 +234,13 @@ namespace ODataProvider
 
 namespace ODataProvider
 {
+	/// <summary>The type codes of JSON values the cursor gives (b).</summary>
+	internal static class Cqt
+	{
+		/// <summary>null.</summary>
+		public const int Hm = 5;
+	}
+
 	/// <summary>The states of the elements open while a document is read: l pushes, V reads the top, a pops, Y counts.</summary>
 	internal sealed class ElementStack
 	{

@@ -280,10 +280,29 @@ namespace ODataProvider
 		void U(byte[] data, string text, string contentType, string extra, bool[] accept);
 	}
 
-	/// <summary>A failure that the caller may retry (a status or connection error the request names).</summary>
+	/// <summary>
+	/// A failure that the caller may retry (a status or connection error the request names), or an
+	/// error an error body matched: the rule it matched (the path in the body, CONTAINS or an exact
+	/// match, and the value) travels with it.
+	/// </summary>
 	internal class FilterRule : CompileException
 	{
+		private string path, kind, value;
+
 		public FilterRule(string code, string message) : base(code, message) { }
+
+		/// <summary>The path of the value in the error body, how it is matched (CONTAINS or exact) and the value.</summary>
+		public string W() { return this.path; }
+		public string O() { return this.kind; }
+		public string F() { return this.value; }
+
+		/// <summary>Takes the rule another error matched.</summary>
+		public void O(FilterRule rule)
+		{
+			this.path = rule.path;
+			this.kind = rule.kind;
+			this.value = rule.value;
+		}
 	}
 
 	/// <summary>

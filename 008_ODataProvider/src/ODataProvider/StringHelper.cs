@@ -244,6 +244,9 @@ namespace ODataProvider
 		/// <summary>The builder's text from the start up to the end.</summary>
 		public static string b(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
 
+		/// <summary>The text split at each separator.</summary>
+		public static string[] G(string text, string separator) { return (text ?? "").Split(new string[] { separator }, StringSplitOptions.None); }
+
 		/// <summary>The text from the start, under the name the list item listing (ListItemsActivity) calls.</summary>
 		public static string substring(string text, int start) { return text.Substring(start); }
 
