@@ -889,6 +889,40 @@ namespace ODataProvider
 			return value;
 		}
 
+		/// <summary>The text as a JSON string (quoted, escaped).</summary>
+		public static string bx(string text)
+		{
+			if (text == null) return "null";
+			StringBuilder quoted = new StringBuilder("\"");
+			foreach (char c in text)
+			{
+				switch (c)
+				{
+					case '"': quoted.Append("\\\""); break;
+					case '\\': quoted.Append("\\\\"); break;
+					case '\n': quoted.Append("\\n"); break;
+					case '\r': quoted.Append("\\r"); break;
+					case '\t': quoted.Append("\\t"); break;
+					default:
+						if (c < ' ') quoted.Append("\\u").Append(((int)c).ToString("x4"));
+						else quoted.Append(c);
+						break;
+				}
+			}
+			return quoted.Append('"').ToString();
+		}
+
+		/// <summary>A JSON value: the text quoted as a string when asked, else as it is (a number or literal).</summary>
+		public static string sx(string text, bool quote) { return quote ? bx(text) : text; }
+
+		/// <summary>The text split at the character, the pieces trimmed or not.</summary>
+		public static string[] jC(string text, bool trim, char separator)
+		{
+			string[] pieces = (text ?? "").Split(separator);
+			if (trim) for (int i = 0; i < pieces.Length; i++) pieces[i] = pieces[i].Trim();
+			return pieces;
+		}
+
 		/// <summary>Whether the text holds the part, case ignored or not.</summary>
 		public static bool jW(string text, string part, bool ignoreCase)
 		{

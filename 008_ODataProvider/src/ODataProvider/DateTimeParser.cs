@@ -30,6 +30,22 @@ namespace ODataProvider
 		/// <summary>The value.</summary>
 		public DateTime GetValue() { return this.value; }
 
+		/// <summary>A date and time read from the text (a value with no zone taken as local).</summary>
+		public DateTimeParser s(string text) { return N(text, true, false); }
+
+		/// <summary>A date and time read from the text; a key value (a date only) is taken as UTC.</summary>
+		public DateTimeParser xJ(string text, bool isKey) { return N(text, !isKey, isKey); }
+
+		/// <summary>The value in the format (the custom format when one is given), in UTC when asked.</summary>
+		public string k(string format, bool utc, CultureInfo culture, string customFormat)
+		{
+			DateTime written = utc ? this.value.ToUniversalTime() : this.value;
+			return written.ToString(StringHelper.GD(customFormat) ? format : customFormat, culture);
+		}
+
+		/// <summary>The value in the format, in UTC when asked.</summary>
+		public string xf(string format, bool utc) { return this.k(format, utc, CultureInfo.InvariantCulture, null); }
+
 		// The names the online cookie operation (SharePointCookieActivity) calls: a UTC date and time read, and its milliseconds since 1970.
 		public static DateTimeParser parse(string text) { return N(text, false, true); }
 		public long getTime() { return (long)(this.value.ToUniversalTime() - new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalMilliseconds; }
