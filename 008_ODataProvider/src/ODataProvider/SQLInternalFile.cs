@@ -2,34 +2,6 @@ using System;
 
 namespace ODataProvider
 {
-   internal class MetadataCache
-   {
-      public StringDictionary<string, TableSchema> Entities = new StringDictionary<string, TableSchema>();
-      public StringDictionary<string, ColumnInfo3> Associations = new StringDictionary<string, ColumnInfo3>();
-      public StringDictionary<string, TableDefinition> ComplexTypes = new StringDictionary<string, TableDefinition>();
-      public ItemCollection<TableInfo2> Functions = new ItemCollection<TableInfo2>();
-      public StringDictionary<string, ResponseEnvelope> Actions = new StringDictionary<string, ResponseEnvelope>();
-      public ItemCollection<ColumnInfo3> AssociationSets = new ItemCollection<ColumnInfo3>();
-      public string Namespace = "";
-      public string ServiceVersion = "";
-   }
-
-   internal sealed class ReaderState
-   {
-      public TableSchema Element = null;
-      public SortInfo Sort = null;
-      public string Text = "";
-   }
-
-   internal sealed class TableEntry
-   {
-      public string Kind = "EntitySet";
-      public string Url = "";
-      public string Name = "";
-      public string Title = "";
-      public NameValueStore Attributes = new NameValueStore();
-   }
-
    internal class TablesFeedReader : ODataService, IMetadataContentSink, IXmlEventHandler, IEventHandler
    {
       private MetadataReader xmlreader = null;
