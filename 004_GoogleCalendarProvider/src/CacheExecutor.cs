@@ -4,7 +4,11 @@ using System.Security.Cryptography;
 using System.Linq;
 
 using System.Data.CData;
-using System.Data.CData.Sql;
+using EvdeFen.Sql;
+using ConnectionHandle = GoogleCalendarProvider.NativeConnection2;
+using DataRecord = GoogleCalendarProvider.HttpHeaderSet;
+using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
+using StringUtil = GoogleCalendarProvider.ConnectionStringUtil;
 
 
 

@@ -16,7 +16,7 @@ namespace GoogleCalendarProvider {
 	/// table; RR creates a staging table shaped like a table, Ri moves its rows into the table,
 	/// Rl and Rh build the upsert command and its rows; r is the last error of the session.
 	/// </summary>
-	internal class SqlSession {
+	internal partial class SqlSession {
 		public const int aqm = 1;
 		public const int aqn = 2;
 		public const int aqo = 3;
@@ -177,8 +177,12 @@ namespace GoogleCalendarProvider {
 	/// What a cache writer is told: batch size (y), rows per transaction (i), the time-check
 	/// column (E) and whether names compare without case (o), checks (J: 2 sizes), value handling
 	/// (e: 2 cut text to the column size, 4 dates as UTC), errors (Y: 1 an oversize value fails),
-	/// the progress of the write (G), one transaction per batch (b), rows through a data adapter
-	/// (S), the command timeout (O) and the staging table suffix (a); w is a copy.
+	/// the id of the write's progress record (G, TransactionHelper), one transaction per batch (b),
+	/// rows through a data adapter (S), the command timeout (O) and the staging table suffix (a); w
+	/// is a copy. The CACHE statement also sets what is cached (B: 0 nothing, 1 the schema only,
+	/// 3 a query's rows, 4 the rows GETDELETED gives), the schema handling (bpm: 1 drop the table
+	/// first, 58 widen it), emptying (p: 1), how rows are written (Q: 0 replace by key, 1 insert,
+	/// 2 through a staging table), names normalized (v) and cut to bpn characters, h, g and bpo.
 	/// </summary>
 	internal sealed class WriteOptions {
 		public int y = 50;
@@ -188,7 +192,16 @@ namespace GoogleCalendarProvider {
 		public int Checks;
 		public int Values;
 		public int Errors;
-		public WriteProgress G;
+		public string G;
+		public int B;
+		public int bpm;
+		public int p;
+		public int Q;
+		public bool v;
+		public int bpn;
+		public int h;
+		public int g;
+		public bool bpo;
 		public bool b;
 		public bool S;
 		public int O;

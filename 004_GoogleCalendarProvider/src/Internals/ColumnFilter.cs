@@ -81,7 +81,7 @@ namespace GoogleCalendarProvider {
 				ConnectionStringUtil.WF(row.getValue("IsKey"), false), false, row.getValue("Description"), null, extra);
 		}
 
-		private static int DataType(string typeName) {
+		internal static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
 				case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;

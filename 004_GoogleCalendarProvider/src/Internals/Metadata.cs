@@ -175,6 +175,11 @@ namespace GoogleCalendarProvider {
 			this.table = table; this.batch = batch; this.rows = rows; this.affected = affected;
 		}
 		public int GetAffectedRows() { return affected; }
+		/// <summary>Keeps a statement's result of a batch (the CACHE statement): its table, and the rows it affected.</summary>
+		public void v(string batch, SqlParser statement, IResultSet result) {
+			Store(statement.GetStatement() == null ? null : statement.GetStatement().GetTable(), batch, null, result == null ? -1 : result.GetRowsAffected());
+			this.statement = statement;
+		}
 	}
 
 	/// <summary>

@@ -169,7 +169,11 @@ namespace GoogleCalendarProvider {
 		private CacheTableWriter lastResult;
 
 		/// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
-		public object FW() { return null; }
+		public CacheSourceOptions FW() {
+			CacheSourceOptions options = new CacheSourceOptions();
+			options.U = GetConnectionTimeout();
+			return options;
+		}
 
 		public void SetIsolationLevel(int level) { isolationLevel = level; GetDataAccess().SetIsolationLevel(level); }
 		public void StartTransaction() { GetDataAccess().BeginTransaction(); }

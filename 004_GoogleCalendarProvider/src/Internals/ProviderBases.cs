@@ -11,6 +11,9 @@ namespace GoogleCalendarProvider {
 		public object Query;
 		public ColumnInfo[] Columns;
 		public TransformRow Row;
+		/// <summary>What a transform made of the row (null: the row as it is) and of the columns.</summary>
+		public TransformRow[] TransformedRows;
+		public ColumnInfo[] TransformedColumns;
 		public TransformEventArgs(object query, ColumnInfo[] columns) { Query = query; Columns = columns; }
 	}
 

@@ -44,10 +44,10 @@ namespace GoogleCalendarProvider {
 		}
 
 		/// <summary>Whether a write may go on (it was not stopped).</summary>
-		public static bool c(WriteProgress progress) { return !progress.Cancelled; }
+		public static bool c(string id) { WriteProgress progress = TransactionHelper.Get(id); return progress == null || !progress.Cancelled; }
 
 		/// <summary>Counts rows written.</summary>
-		public static void K(WriteProgress progress, long rows) { progress.Rows += rows; }
+		public static void K(string id, long rows) { WriteProgress progress = TransactionHelper.Get(id); if (progress != null) progress.Rows += rows; }
 
 		public static jK[] g(string connectionId, string queryId) {
 			lock (queries) {

@@ -1,7 +1,8 @@
 // Stands in for the schema-script runtime that isn't in the first commit: the members of the
 // connection that DataAccessBase, RetryingExecutor and the CACHE statement read it by (its
 // options, settings and location, the columns of a statement's tables, its named results and the
-// writer of its last result). They read the connection's settings and options for real.
+// writer of its last result, the cache database, the features it allows). They read the
+// connection's settings and options for real.
 using System;
 using EvdeFen.Sql;
 
@@ -57,6 +58,25 @@ namespace GoogleCalendarProvider
 		}
 
 		public StackedResults GetStackedResults() { return stackedResults; }
+
+		/// <summary>Whether the provider allows a feature (its supported features).</summary>
+		public bool il(FeatureFlag feature) { return iy(feature.ToString()); }
+
+		/// <summary>The cache database's data access.</summary>
+		public IDataAccess hV(bool open) { return CacheDataAccess.Open(this); }
+
+		/// <summary>Whether each query run is logged (Verbosity 2 or more).</summary>
+		public bool Jp() { return GetIntProperty("verbosity", 1) >= 2; }
+
+		/// <summary>The options and the function resolver a statement is rewritten with.</summary>
+		public DbOption WF() { return WW(); }
+		public IFunctionResolver WU() { return FunctionRegistry.Resolver; }
+
+		/// <summary>How the provider writes a statement as text.</summary>
+		public RebuildOptions JQ() { return RebuildOptions.Default; }
+
+		/// <summary>The most rows a result gives (MaxRows); -1 for no limit.</summary>
+		public int auj { get { return RowLimit; } }
 
 		/// <summary>The writer of the connection's last result (made empty on first use).</summary>
 		public CacheTableWriter GetCacheWriter()
