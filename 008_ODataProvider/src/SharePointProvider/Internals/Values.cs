@@ -62,8 +62,9 @@ namespace SharePointProvider
 	}
 
 	/// <summary>
-	/// A function evaluated on the client with its name, result type and argument counts (lineage A's
-	/// ClientSideFunction); X converts its argument values.
+	/// A function with its name, result type and argument counts, on lineage A's ClientSideFunction;
+	/// X converts its argument values. AggregateFunction called the same base ServerFunction: it now
+	/// names Pj.
 	/// </summary>
 	internal abstract class Pj : ODataProvider.ClientSideFunction
 	{
