@@ -3,7 +3,7 @@ namespace SharePointProvider
 	/// <summary>
 	/// Base class for aggregates evaluated by the server; the local Evaluate always returns null.
 	/// </summary>
-	internal class AggregateFunction : Pj
+	internal class AggregateFunction : ServerFunction
 	{
 		/// <summary>
 		/// Each aggregate takes exactly one argument, and the two-argument form fixes the result

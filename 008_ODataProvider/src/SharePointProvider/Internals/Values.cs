@@ -62,9 +62,8 @@ namespace SharePointProvider
 	}
 
 	/// <summary>
-	/// A function with its name, result type and argument counts, on lineage A's ClientSideFunction;
-	/// X converts its argument values. AggregateFunction called the same base ServerFunction: it now
-	/// names Pj.
+	/// A function evaluated on the client with its name, result type and argument counts (lineage A's
+	/// ClientSideFunction); X converts its argument values.
 	/// </summary>
 	internal abstract class Pj : ODataProvider.ClientSideFunction
 	{
