@@ -62,38 +62,24 @@ namespace SharePointProvider
 	}
 
 	/// <summary>
-	/// A function evaluated on the client with its name, result type and argument counts (lineage A's
-	/// ClientSideFunction); X converts its argument values.
+	/// A function with its name, result type and argument counts: lineage A's DynamicFunction, under
+	/// the name lineage B's functions give it. X converts their argument values.
 	/// </summary>
-	internal abstract class Pj : ODataProvider.ClientSideFunction
+	internal abstract class Pj : ODataProvider.DynamicFunction
 	{
 		public static readonly ValueConverter X = new ValueConverter();
 
-		private readonly string name;
-		private readonly int returnType, minArgs, maxArgs;
+		protected Pj(string name, int returnType, int minArgs, int maxArgs) : base(name, returnType, minArgs, maxArgs) { }
 
-		protected Pj(string name, int returnType, int minArgs, int maxArgs)
-		{
-			this.name = name;
-			this.returnType = returnType;
-			this.minArgs = minArgs;
-			this.maxArgs = maxArgs;
-		}
-
-		public override string GetName() { return name; }
-
-		public override int GetReturnDataType() { return returnType; }
-
-		public override int GetMinArgs() { return minArgs; }
-
-		public override int GetMaxArgs() { return maxArgs; }
+		/// <summary>No result binding: the value's type is the function's return type.</summary>
+		public override EvdeFen.Sql.IFunctionArg Prepare(EvdeFen.Sql.IFunctionArg[] args) { return null; }
 
 		/// <summary>Refuses a call with fewer or more arguments than the function takes.</summary>
 		protected void G(object[] args)
 		{
 			int count = args == null ? 0 : args.Length;
-			if (count < minArgs || count > maxArgs)
-				throw MZ.b("Function", MZ.h("The function {0} takes {1} to {2} arguments; {3} given.", name, minArgs, maxArgs, count));
+			if (count < GetMinArgs() || count > GetMaxArgs())
+				throw MZ.b("Function", MZ.h("The function {0} takes {1} to {2} arguments; {3} given.", GetName(), GetMinArgs(), GetMaxArgs(), count));
 		}
 	}
 
