@@ -8,16 +8,16 @@ using System.Globalization;
 
 namespace SharePointProvider
 {
-	/// <summary>A date value kept as a DateTime (a default one is now).</summary>
+	/// <summary>A date value (lineage A's DateTimeParser holds it; a default one is now).</summary>
 	internal sealed class DateTimeParser
 	{
-		private readonly DateTime value;
+		private readonly ODataProvider.DateTimeParser value;
 
-		public DateTimeParser() { value = DateTime.Now; }
+		public DateTimeParser() { value = new ODataProvider.DateTimeParser(); }
 
-		public DateTimeParser(long ticks) { value = new DateTime(ticks); }
+		public DateTimeParser(long ticks) { value = new ODataProvider.DateTimeParser(ticks); }
 
-		public DateTimeParser(DateTime value) { this.value = value; }
+		public DateTimeParser(DateTime value) { this.value = new ODataProvider.DateTimeParser(value); }
 
 		/// <summary>Reads a date from text (invariant culture).</summary>
 		public static DateTimeParser n(string text)
@@ -26,12 +26,12 @@ namespace SharePointProvider
 		}
 
 		/// <summary>The ticks.</summary>
-		public long R() { return value.Ticks; }
+		public long R() { return value.GetValue().Ticks; }
 
 		/// <summary>The year (as a long, the YEAR function's type 12).</summary>
-		public object e() { return (long)value.Year; }
+		public object e() { return (long)value.GetValue().Year; }
 
-		public override string ToString() { return value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture); }
+		public override string ToString() { return value.Z("yyyy-MM-dd HH:mm:ss"); }
 	}
 
 	/// <summary>Converts text to a value of a type code and values back to text (invariant culture).</summary>
@@ -137,12 +137,12 @@ namespace SharePointProvider
 		public void e(string text) { buffer.O(text); }
 	}
 
-	/// <summary>A list of entries read by position: D() counts, q(i) reads, u() empties.</summary>
-	internal sealed class StringList : List<object>
+	/// <summary>A list of entries read by position (the clients' ListFieldCollection): D() counts, q(i) reads, u() empties.</summary>
+	internal sealed class StringList : ListFieldCollection
 	{
-		public int D() { return Count; }
+		public int D() { return GetCount(); }
 
-		public object q(int index) { return this[index]; }
+		public object q(int index) { return GetItem(index); }
 
 		public void u() { Clear(); }
 	}
