@@ -64,6 +64,8 @@ namespace GoogleCalendarProvider {
 		public void set(int index, object value) { this[index] = value; }
 		public int v() { return Count; }
 		public object D(int index) { return this[index]; }
+		/// <summary>Walks the items.</summary>
+		public NodeEnumerator c() { return new NodeEnumerator(GetEnumerator()); }
 		public void I(int index, object value) { this[index] = value; }
 		/// <summary>Puts a value at an index at or past the end, filling the gap with nulls.</summary>
 		public void Q(int index, object value) {

@@ -93,7 +93,7 @@ namespace GoogleCalendarProvider {
 		public vHb(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
 	}
 
-	internal sealed class HttpResponseWriter {
+	internal sealed partial class HttpResponseWriter {
 		public readonly vHb Source;
 		public HttpResponseWriter(string prefix, vHb source) { Source = source; }
 	}
