@@ -194,6 +194,11 @@ namespace EvdeFen.Sql.Tests
             SqlAlterTableStatement add = new SqlAlterTableStatement(false, new AddColumnAction(added, true, false));
             add.SetTable(new SqlTable("Cache"));
             Assert.Equal("ALTER TABLE [Cache] ADD COLUMN [Size] int", SqlBuilder.CreateBuilder("Sqlite").Build(add));
+            SqlAlterTableStatement renameTable = new SqlAlterTableStatement((Dialect)null);
+            renameTable.SetAlterTableAction(new ReNameTableAction(new SqlTable("Kept")));
+            renameTable.SetTable(new SqlTable("Cache"));
+            Assert.Equal("ALTER TABLE [Cache] RENAME TO [Kept]", SqlBuilder.CreateBuilder().Build(renameTable));
+            Assert.Equal("Kept", ParseOk("ALTER TABLE [Cache] RENAME TO [Kept]").GetAlterTable().GetRenameTable().GetName());
         }
 
         [Fact]

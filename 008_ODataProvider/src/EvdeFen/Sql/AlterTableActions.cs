@@ -150,11 +150,55 @@ namespace EvdeFen.Sql
         }
     }
 
+    /// <summary>RENAME TO new table name.</summary>
+    public class ReNameTableAction : AlterTableAction
+    {
+        public override SqlAlterOptions GetAlterOption()
+        {
+            return SqlAlterOptions.RENAME_TABLE;
+        }
+
+        public override SqlCollection<SqlColumnDefinition> GetColumnDefinitions()
+        {
+            return new SqlCollection<SqlColumnDefinition>();
+        }
+
+        private readonly SqlTable _newTable;
+
+        public ReNameTableAction(SqlTable newTable)
+        {
+            _newTable = newTable;
+        }
+
+        public SqlTable GetNewTable()
+        {
+            return _newTable;
+        }
+
+        internal override void ApplyTo(SqlAlterTableStatement statement)
+        {
+            statement.SetAction(SqlAlterOptions.RENAME_TABLE, new SqlCollection<SqlColumnDefinition>(), true, false, false, null, null);
+            statement.SetRenameTable(_newTable);
+        }
+    }
+
     /// <summary>The ALTER TABLE statement as code builds it, from an action.</summary>
     public partial class SqlAlterTableStatement
     {
         private SqlColumn _renameFrom;
         private SqlColumn _renameTo;
+        private SqlTable _renameTable;
+
+        /// <summary>The new name of the table a RENAME TO renames.</summary>
+        public SqlTable GetRenameTable()
+        {
+            return _renameTable;
+        }
+
+        internal void SetRenameTable(SqlTable table)
+        {
+            _renameTable = table;
+        }
 
         public SqlAlterTableStatement() : base(null)
         {

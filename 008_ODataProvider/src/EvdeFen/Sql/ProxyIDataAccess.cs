@@ -20,6 +20,17 @@ namespace EvdeFen.Sql
             set { next = value; }
         }
 
+        /// <summary>The connection, under the name some links read it by.</summary>
+        protected IDataConnection n
+        {
+            get { return connection; }
+        }
+
+        /// <summary>A link whose connection and next link are set later.</summary>
+        protected ProxyIDataAccess()
+        {
+        }
+
         public ProxyIDataAccess(IDataConnection connection, IDataAccess next)
         {
             this.connection = connection;

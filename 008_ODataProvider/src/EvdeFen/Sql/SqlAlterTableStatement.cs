@@ -92,6 +92,7 @@ namespace EvdeFen.Sql
             _hasIfExistsForColumn = raw._hasIfExistsForColumn;
             _renameFrom = raw._renameFrom;
             _renameTo = raw._renameTo;
+            _renameTable = raw._renameTable;
             // The collection's own Clone is used rather than sharing the reference; a null
             // collection stays null.
             _columnDefinitions = raw._columnDefinitions == null ? null : (SqlCollection<SqlColumnDefinition>) raw._columnDefinitions.Clone();
@@ -187,8 +188,16 @@ namespace EvdeFen.Sql
             }
             else if (keyword.Equals("RENAME"))
             {
-                _alterOption = SqlAlterOptions.RENAME_COLUMN;
                 tokenizer.Next();
+                if (tokenizer.NextKeyword().Equals("TO"))
+                {
+                    tokenizer.Next();
+                    _alterOption = SqlAlterOptions.RENAME_TABLE;
+                    string newName = ParseHelper.ParseIdentifier(tokenizer)[2];
+                    _renameTable = new SqlTable(newName);
+                    return;
+                }
+                _alterOption = SqlAlterOptions.RENAME_COLUMN;
                 tokenizer.Expect("COLUMN");
                 _renameFrom = new SqlGeneralColumn(ParseHelper.ParseIdentifier(tokenizer)[2]);
                 tokenizer.Expect("TO");

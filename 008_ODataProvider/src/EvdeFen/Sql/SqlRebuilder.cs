@@ -443,6 +443,11 @@ namespace EvdeFen.Sql
             if (alter.HasIfExists())
                 sb.Append("IF EXISTS ");
             WriteTableName(sb, alter.GetTable());
+            if (alter.GetAlterOption() == SqlAlterOptions.RENAME_TABLE)
+            {
+                sb.Append(" RENAME TO ").Append(Quote(alter.GetRenameTable().GetName()));
+                return;
+            }
             if (alter.GetAlterOption() == SqlAlterOptions.RENAME_COLUMN)
             {
                 sb.Append(" RENAME COLUMN ").Append(Quote(alter.GetRenameFrom().GetColumnName())).Append(" TO ").Append(Quote(alter.GetRenameTo().GetColumnName()));
