@@ -44,6 +44,17 @@ namespace GoogleSheets {
 		private readonly string path;
 		public FilePath(string path) { this.path = path; }
 		public string A() { return Path.GetFullPath(path); }
+		/// <summary>The zip component's: last written (milliseconds since 1970), length (0 when absent), exists, folders made, deleted.</summary>
+		public long t() { return TimeConverter.W(File.GetLastWriteTime(A())); }
+		public long L() { return !string.IsNullOrEmpty(path) && File.Exists(A()) ? new FileInfo(A()).Length : 0; }
+		public bool K() { return !string.IsNullOrEmpty(path) && File.Exists(A()) || Directory.Exists(A()); }
+		public bool h() { return Directory.CreateDirectory(A()).Exists; }
+		public bool y() {
+			if (File.Exists(A())) File.Delete(A());
+			else if (Directory.Exists(A())) Directory.Delete(A());
+			else return false;
+			return true;
+		}
 	}
 
 	/// <summary>The formatter library's helpers: dates read from attribute values, paths, HTML, CSV and regular expression text, lists joined.</summary>

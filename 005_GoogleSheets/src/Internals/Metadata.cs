@@ -33,8 +33,17 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>The text of an error with its stack trace, as the metadata layer logs it.</summary>
-	internal static class ChecksumException {
+	/// <summary>
+	/// An error of the zip component with its code (h), and the helpers of the metadata layer:
+	/// the text of an error with its stack trace, the message of an error.
+	/// </summary>
+	internal class ChecksumException : Exception {
+		private readonly int code;
+
+		public ChecksumException(int code, string message) : base(message) { this.code = code; }
+
+		public int h() { return code; }
+
 		public static string GetStackTrace(Exception e) {
 			return e == null ? null : e.ToString();
 		}
