@@ -141,7 +141,7 @@ namespace FacebookConnector {
 		} // CreateTableFunctions
 
 		private ResultColumnAccessor[] CreateAccessors(ColumnBinding[] bindings, TableFunctionResult[] functions, IResultSet rs) {
-			ColumnInfo[] cis=rs.GetMetadata();
+			EvdeFen.Sql.ColumnInfo[] cis=rs.GetMetadata();
 			ResultColumnAccessor[] r=new ResultColumnAccessor[bindings.Length];
 			for(int i=0; i<r.Length; i++) {
 				var c=bindings[i].GetColumn();
