@@ -22,7 +22,7 @@ namespace SshTransport
 		protected internal string localHost = "";
 		protected internal bool closeAfterSend = false;
 		private string boundAddress = "";
-		protected IConnection engine = null;
+		protected ITcpConnection engine = null;
 		protected internal string domain = "";
 		private NtlmSession ntlmSession = null;
 		private bool noLmResponseNtlmV1 = true;
@@ -3402,7 +3402,7 @@ namespace SshTransport
 			catch (Exception ex)
 			{
 				O(ex);
-				OnConnectResult(base.f());
+				OnConnectResult(base.e);
 				try
 				{
 					engine.oa(false, false);

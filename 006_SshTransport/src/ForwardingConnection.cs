@@ -320,7 +320,7 @@ namespace SshTransport
         private object sync;
         private int delayedType;
 
-        private CryptoWrapException packet;
+        private ConnectionException packet;
         private string line;
         private object v1;
         private object v2;
@@ -336,20 +336,20 @@ namespace SshTransport
             sync = driver.bza;
         }
 
-        internal void ScheduleSend(CryptoWrapException packet)
+        internal void ScheduleSend(ConnectionException packet)
         {
             delayedType = 4;
             this.packet = packet;
         }
 
-        internal void ScheduleCreate(string line, CryptoWrapException read)
+        internal void ScheduleCreate(string line, ConnectionException read)
         {
             delayedType = 7;
             this.line = line;
             this.packet = read;
         }
 
-        internal void ScheduleReceive(CryptoWrapException packet)
+        internal void ScheduleReceive(ConnectionException packet)
         {
             delayedType = 5;
             this.packet = packet;
@@ -372,7 +372,7 @@ namespace SshTransport
             this.host = host;
         }
 
-        internal void ScheduleClose(CryptoWrapException p)
+        internal void ScheduleClose(ConnectionException p)
         {
             delayedType = 8;
             this.packet = p;

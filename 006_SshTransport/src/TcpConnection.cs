@@ -11,7 +11,7 @@ using System.Net.Sockets;
 /// </summary>
 namespace SshTransport
 {
-  internal class TcpConnection:ConnectionBase, IConnection
+  internal partial class TcpConnection:ConnectionBase, ITcpConnection
   {
     #region DNSLOOKUP
 

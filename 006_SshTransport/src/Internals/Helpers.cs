@@ -156,16 +156,32 @@ namespace SshTransport
 	}
 
 	/// <summary>An error of the key and certificate layer, with its code (271 bad store data, 272 not found, 702 not available).</summary>
-	internal class CryptoWrapException : Exception
+	internal class CryptoWrapException : ConnectionException
 	{
-		public readonly int Code;
-
 		public CryptoWrapException(string message) : this(null, 271, message) { }
 		public CryptoWrapException(int code, string message) : this(null, code, message) { }
 		public CryptoWrapException(Exception inner) : this(inner, 271, GetMessage(inner)) { }
-		public CryptoWrapException(Exception inner, int code, string message) : base(message, inner) { Code = code; }
+		public CryptoWrapException(Exception inner, int code, string message) : base(inner, code, message) { }
 
-		public int y() { return Code; }
+		public new int y() { return Code; }
+
+		/// <summary>The socket error code of a SocketException (else 0).</summary>
+		public static int c(Exception ex) { return ex is System.Net.Sockets.SocketException ? ((System.Net.Sockets.SocketException)ex).ErrorCode : 0; }
+	}
+
+	/// <summary>
+	/// Error of the socket layer (the firewall client and its engine): O the code, y the
+	/// description. CryptoWrapException is the same error as the rest of the part raises it.
+	/// </summary>
+	internal class ConnectionException : Exception
+	{
+		public readonly int Code;
+
+		public ConnectionException(int code, string message) : this(null, code, message) { }
+		public ConnectionException(Exception inner, int code, string message) : base(message, inner) { Code = code; }
+
+		public int O() { return Code; }
+		public string y() { return Message; }
 
 		/// <summary>Message of an exception, as shown in logs and errors.</summary>
 		public static string T(Exception ex) { return ex == null ? "" : ex.Message; }

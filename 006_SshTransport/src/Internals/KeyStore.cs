@@ -36,6 +36,12 @@ namespace SshTransport
 		public static readonly byte[] byt = EmptyBytes;
 
 		protected internal CryptoConstants(object owner) { }
+
+		/// <summary>Whether a failed bind to the any-port is passed over (no: it is reported).</summary>
+		public static bool V() { return false; }
+
+		/// <summary>Readies the component for a new exchange (the socket layer drops the last error).</summary>
+		protected internal virtual void GetReuseSslSession() { }
 	}
 
 	/// <summary>What the SSH layer asks a key store (CertificateStore) for: load a store, the key's algorithm (1 RSA, 2 DSA, 3 EC), its private part (GetPublicKey) and public part (GetCertificateContext).</summary>
@@ -828,7 +834,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Array copies of the key readers.</summary>
-	internal static class CollectionHelper
+	internal static partial class CollectionHelper
 	{
 		public static void Copy(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
 		public static void w(NameMap map, object key, object value) { map[key] = value; }
@@ -842,7 +848,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Text and byte helpers of the key-file reader.</summary>
-	internal static class StringHelper
+	internal static partial class StringHelper
 	{
 		public static string GetString(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
 		public static string ToText(byte[] data) { return GetString(data); }

@@ -10,7 +10,7 @@ namespace SshTransport
 	/// case-insensitive names (JS), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
 	/// (K), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
 	/// </summary>
-	internal static class ByteUtil
+	internal static partial class ByteUtil
 	{
 		public static bool JS(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool Gy(string value) { return string.IsNullOrEmpty(value); }

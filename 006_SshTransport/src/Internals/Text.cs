@@ -52,6 +52,9 @@ namespace SshTransport
 	{
 		private StringBuilder builder = new StringBuilder();
 
+		public TextBuffer() { }
+		public TextBuffer(string value) { builder.Append(value); }
+
 		public TextBuffer Ld(string value) { builder.Append(value); return this; }
 		public TextBuffer Ld(char value) { builder.Append(value); return this; }
 		public TextBuffer Ld(object value) { builder.Append(value); return this; }

@@ -46,6 +46,37 @@ namespace SshTransport
 		public byte[] E() { return i(); }
 		public int A() { return P(); }
 		public byte[] A(int offset, int count) { return w(offset, count); }
+		public byte[] c() { return i(); }
+		public void l(byte[] data) { pg(data); }
+		public void G(byte[] data, int offset, int count) { Qx(data, offset, count); }
+		public void G(string text) { pg(System.Text.Encoding.UTF8.GetBytes(text ?? "")); }
+		public void r(string text) { G(text); }
+		public byte YO(int index) { return i()[index]; }
+		/// <summary>Empties the buffer (O()) or sets its content (O(data)).</summary>
+		public void O() { V(); }
+		public void O(byte[] data) { V(); pg(data); }
+		public string S() { return System.Text.Encoding.UTF8.GetString(i()); }
+		public string X() { return S(); }
+		/// <summary>Where value first stands in the content (-1: nowhere).</summary>
+		public int z(byte[] value)
+		{
+			byte[] data = i();
+			for (int at = 0; at <= data.Length - value.Length; at++)
+			{
+				int k = 0;
+				while (k < value.Length && data[at + k] == value[k]) k++;
+				if (k == value.Length) return at;
+			}
+			return -1;
+		}
+		/// <summary>Takes count bytes from offset out of the buffer (in place) and gives the buffer.</summary>
+		public new ByteBuffer X(int offset, int count)
+		{
+			ByteBuffer2 rest = base.X(offset, count);
+			V();
+			pg(rest.i());
+			return this;
+		}
 	}
 
 	/// <summary>Assembles a TLS record from what its cipher gave: T the body, the rest and the AEAD tag; j the body and the rest.</summary>

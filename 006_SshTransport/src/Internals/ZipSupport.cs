@@ -45,6 +45,14 @@ namespace SshTransport
 		}
 
 		public virtual void Close() { }
+
+		/// <summary>The framework stream under this one, if any (h), its length (pe).</summary>
+		public virtual Stream h { get { return null; } }
+		public virtual long pe() { return Available(); }
+		public int QM(byte[] buffer, int offset, int length) { int read = Read(buffer, offset, length); return read < 0 ? 0 : read; }
+		public void pW() { Close(); }
+		public virtual void Qx(byte[] buffer, int offset, int length) { throw new IOException("The stream cannot be written."); }
+		public void pg(byte[] data) { Qx(data, 0, data.Length); }
 	}
 
 	/// <summary>A data stream as a framework stream (for the decompressors).</summary>
@@ -92,6 +100,8 @@ namespace SshTransport
 
 		public long j() { return new FileInfo(Path).Length; }
 		public long D() { return File.GetLastWriteTimeUtc(Path).Ticks; }
+		public bool q() { return File.Exists(Path); }
+		public void E() { File.Delete(Path); }
 	}
 
 	/// <summary>
