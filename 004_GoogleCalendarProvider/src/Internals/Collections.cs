@@ -29,17 +29,26 @@ namespace GoogleCalendarProvider {
 		public T Get(int index) { return this[index]; }
 		public void Set(int index, T value) { this[index] = value; }
 		public T[] p(Type elementType) { return ToArray(); }
+		/// <summary>The count and an item as methods (as the join cursor reads them).</summary>
+		public int get_Count() { return Count; }
+		public T get_Item(int index) { return this[index]; }
 	}
 
 	/// <summary>Walks a list's items; disposing it ends the walk.</summary>
-	internal sealed class ItemEnumerator<T> : IEnumerator<T> {
+	internal class ItemEnumeratorBase<T> : IEnumerator<T> {
 		private List<T>.Enumerator inner;
-		public ItemEnumerator(List<T>.Enumerator inner) { this.inner = inner; }
+		public ItemEnumeratorBase(List<T>.Enumerator inner) { this.inner = inner; }
 		public T Current { get { return inner.Current; } }
 		object IEnumerator.Current { get { return inner.Current; } }
 		public bool MoveNext() { return inner.MoveNext(); }
 		public void Reset() { throw new NotSupportedException(); }
 		public void Dispose() { inner.Dispose(); }
+	}
+
+	/// <summary>The walk with the current item also as a method (get_Current, as the join cursor reads it).</summary>
+	internal sealed class ItemEnumerator<T> : ItemEnumeratorBase<T> {
+		public ItemEnumerator(List<T>.Enumerator inner) : base(inner) { }
+		public T get_Current() { return Current; }
 	}
 
 	/// <summary>
