@@ -194,6 +194,10 @@ namespace RssDataProvider
         /// <summary>Never null.</summary>
         public static string XF(string s) => s ?? "";
         public static bool CG(string a, string b) => EqualsIgnoreCase(a, b);
+        /// <summary>Whether the text starts with the prefix (a type name with its size, varchar(255)).</summary>
+        public static bool M(string s, string prefix, bool ignoreCase) => s != null && s.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+        /// <summary>Text formatted with its values ({0}, {1} ...).</summary>
+        public static string HI(string format, params object[] values) => string.Format(System.Globalization.CultureInfo.InvariantCulture, format, values);
         public static bool b(string a, string b, bool ignoreCase) => ignoreCase ? EqualsIgnoreCase(a, b) : string.Equals(a, b);
         public static string[] tO(string s, bool removeEmpty, string separator) => Split(s, removeEmpty, separator);
         public static string tH(string s, string oldValue, string newValue) => s.Replace(oldValue, newValue);
