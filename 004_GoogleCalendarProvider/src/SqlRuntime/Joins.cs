@@ -123,6 +123,7 @@ namespace GoogleCalendarProvider
 		bool CanFetchMore(bool fromStart);
 		void ResetCursor(bool deep);
 		void SetPageWatcher(INextPageWatcher watcher);
+		void SetChain(IChainedJoin next);
 	}
 
 	/// <summary>The execution mode of a plan (qF).</summary>
@@ -147,6 +148,8 @@ namespace GoogleCalendarProvider
 		PlanMode tE();
 		JoinMap<IColumnNode, JoinRangeSpec> hF(SqlTable table, int outerColumnCount);
 		void y(bool fromQuery, bool nested, SimpleList<SqlTable> tables, KeyedRows<string, SimpleList<ColumnInfo>> aliases, ColumnInfo[] columns, int outerColumnCount);
+		void yC(bool value);
+		IList<SqlTable> yk(int from);
 	}
 
 	/// <summary>The value range of a join column.</summary>
@@ -427,11 +430,15 @@ namespace GoogleCalendarProvider
 	internal static class FunctionNameComparer
 	{
 		public static int c(string a, string b) { return string.Compare(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool J(string a, string b) { return c(a, b) == 0; }
 	}
 
 	/// <summary>The tables a table stands for (g): the table itself, and those of its nested join.</summary>
 	internal static class ColumnNameValidator
 	{
+		/// <summary>Whether a function name is a plain name (letters, digits, underscores).</summary>
+		public static bool c(string name) { return name != null && System.Text.RegularExpressions.Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_]*$"); }
+
 		public static SimpleList<SqlTable> g(SqlTable table)
 		{
 			SimpleList<SqlTable> tables = new SimpleList<SqlTable>();
@@ -445,5 +452,6 @@ namespace GoogleCalendarProvider
 	{
 		public static bool c() { return false; }
 		public static void U(string message) { }
+		public static void Y(string message, int level) { }
 	}
 }
