@@ -180,7 +180,7 @@ namespace SshTransport
                 }
             }
 
-            String a2_1 = uri + ":" + method;
+            String a2_1 = method + ":" + uri;
 
             // auth-int also covers the request body, which is why SetRequestInfo turns a null body
             // into an empty array.
@@ -289,7 +289,7 @@ namespace SshTransport
             }
             // With no closing comma the value runs to the end of the challenge.
             if (endOffset == -1)
-                endOffset = challenge.Length - 1;
+                endOffset = challenge[challenge.Length - 1] == '"' ? challenge.Length - 1 : challenge.Length;
 
             return PathHelpers.b(challenge, offset, endOffset);
         }

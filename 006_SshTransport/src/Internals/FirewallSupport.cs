@@ -392,10 +392,11 @@ namespace SshTransport
 		/// <summary>Selects the built-in TLS (needed for the TLS 1.3 protocol bits).</summary>
 		public void X(bool value) { if (value) byw = false; }
 
-		/// <summary>One wait step; fails when the timeout has passed.</summary>
+		/// <summary>One wait step; fails with the error recorded meanwhile, or when the timeout has passed.</summary>
 		public void LV()
 		{
 			lock (bza) Monitor.Wait(bza, 20);
+			if (e != null) throw e;
 			CheckTimeout();
 		}
 
