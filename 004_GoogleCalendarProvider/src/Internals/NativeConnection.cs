@@ -252,7 +252,7 @@ namespace GoogleCalendarProvider {
 	/// <summary>
 	/// One command's statement: its text parsed (a table name for CommandType.TableDirect, a
 	/// procedure name for StoredProcedure), run on the connection's data-access chain with the
-	/// command's parameters. Every statement asks for an open connection and the licence check
+	/// command's parameters; a CACHE statement runs on the CACHE executor. Every statement asks for an open connection and the licence check
 	/// before it runs (type hints 2 and 4).
 	/// </summary>
 	internal sealed class Statement {
@@ -293,6 +293,14 @@ namespace GoogleCalendarProvider {
 			jK stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
 			long start = StopwatchClock.B();
 			try {
+				if (query.GetStatementType() == StatementType.CACHE) {
+					// The CACHE statement runs on its own executor.
+					CacheExecutor executor = new CacheExecutor();
+					executor.SetConnection(connection);
+					executor.AX(query);
+					openResult = executor.AA(parameters);
+					return openResult;
+				}
 				openResult = connection.GetDataAccess().ExecuteQuery(new SQLQuery(query, commandType), parameters, behavior);
 				QueryHelper.LogQueryExecuted(connection, query, behavior, -1, start);
 				return openResult;
