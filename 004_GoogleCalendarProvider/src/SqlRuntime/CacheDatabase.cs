@@ -162,7 +162,27 @@ namespace GoogleCalendarProvider
 			RowCacheWriter writer = options.Q == 1 ? (RowCacheWriter)new InsertCacheWriter(session, logger)
 				: options.Q == 2 ? (RowCacheWriter)new TempTableCacheWriter(session, logger)
 				: new UpsertCacheWriter(session, logger);
+			writer.SetBatchUpdates(SupportsBatches());
 			return writer.Execute(rows, table, GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName()), options);
+		}
+
+		/// <summary>Whether the provider's data adapter sends rows in batches (SQLite's doesn't).</summary>
+		private bool SupportsBatches()
+		{
+			DbDataAdapter adapter = session.ln();
+			try
+			{
+				adapter.UpdateBatchSize = 2;
+				return true;
+			}
+			catch (NotSupportedException)
+			{
+				return false;
+			}
+			finally
+			{
+				session.p(adapter);
+			}
 		}
 	}
 }
