@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Security.Cryptography;
+using System.Text;
 using System.Security.Cryptography.X509Certificates;
 using Org.BouncyCastle.Security;
 using Org.BouncyCastle.Tls;
@@ -277,25 +279,170 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// NTLM/Negotiate sign-in to an HTTP proxy (FirewallType 4 and 5): no NTLM package is to be
-	/// had for this framework, so the token is refused with a clear error.
+	/// NTLM sign-in to an HTTP proxy (FirewallType 4 NTLM, 5 Negotiate with raw NTLM tokens), as
+	/// MS-NLMP has it: d gives the negotiate message for an empty challenge, else the
+	/// authenticate message for the proxy's challenge message: NTLMv2 (S(true)), else NTLMv1 with
+	/// the extended session security the proxy offers, the LM response left out when D(true).
+	/// Hashes by BouncyCastle (MD4, DES) and the framework (MD5, HMAC-MD5). i/j the user signed in.
 	/// </summary>
 	internal sealed class NtlmSession
 	{
+		private const uint Unicode = 0x1, Oem = 0x2, RequestTarget = 0x4, Ntlm = 0x200, AlwaysSign = 0x8000, ExtendedSecurity = 0x80000, TargetInfo = 0x800000, Negotiate128 = 0x20000000, Negotiate56 = 0x80000000;
+		private bool useNtlmV2;
+		private bool noLmResponse = true;
 		private string user = "";
 
 		public NtlmSession(bool server, bool useSystemSspi, bool extendedProtection) { }
 
-		public void S(bool useNtlmV2) { }
+		public void S(bool value) { useNtlmV2 = value; }
 		public void i(Certificate2 serverCertificate) { }
-		public void D(bool noLmResponse) { }
+		public void D(bool value) { noLmResponse = value; }
 		public string i() { return user; }
 		public string j() { return user; }
 
 		public byte[] d(string scheme, string user, string domain, string password, string host, byte[] challenge, object channelBinding)
 		{
-			this.user = user;
-			throw new ConnectionException(118, scheme + " proxy authentication is not available.");
+			if (challenge == null || challenge.Length == 0)
+			{
+				byte[] negotiate = new byte[32];
+				Header(negotiate, 1);
+				PutInt(negotiate, 12, Unicode | Oem | RequestTarget | Ntlm | AlwaysSign | ExtendedSecurity | Negotiate128 | Negotiate56);
+				return negotiate;
+			}
+			if (challenge.Length < 32 || Encoding.ASCII.GetString(challenge, 0, 7) != "NTLMSSP" || GetInt(challenge, 8) != 2)
+				throw new ConnectionException(118, "Invalid NTLM challenge from the proxy.");
+			uint flags = (uint)GetInt(challenge, 20);
+			byte[] serverChallenge = Part(challenge, 24, 8);
+			byte[] targetInfo = (flags & TargetInfo) != 0 && challenge.Length >= 48 ? Buffer(challenge, 40) : new byte[0];
+			bool unicode = (flags & Unicode) != 0;
+			user = user ?? "";
+			domain = domain ?? "";
+			int slash = user.IndexOf('\\');
+			if (slash >= 0 && domain.Length == 0) { domain = user.Substring(0, slash); user = user.Substring(slash + 1); }
+			this.user = domain.Length > 0 ? domain + "\\" + user : user;
+
+			byte[] clientChallenge = new byte[8];
+			new SecureRandom().NextBytes(clientChallenge);
+			byte[] ntHash = NtHash(password ?? "");
+			byte[] lmResponse, ntResponse;
+			if (useNtlmV2)
+			{
+				byte[] key = HmacMd5(ntHash, Encoding.Unicode.GetBytes(user.ToUpperInvariant() + domain));
+				byte[] time = Timestamp(targetInfo);
+				byte[] blob = Concat(new byte[] { 1, 1, 0, 0, 0, 0, 0, 0 }, time, clientChallenge, new byte[4], targetInfo, new byte[4]);
+				ntResponse = Concat(HmacMd5(key, Concat(serverChallenge, blob)), blob);
+				lmResponse = Concat(HmacMd5(key, Concat(serverChallenge, clientChallenge)), clientChallenge);
+			}
+			else if ((flags & ExtendedSecurity) != 0)
+			{
+				byte[] sessionHash;
+				using (MD5 md5 = MD5.Create()) sessionHash = md5.ComputeHash(Concat(serverChallenge, clientChallenge));
+				ntResponse = Desl(ntHash, Part(sessionHash, 0, 8));
+				lmResponse = Concat(clientChallenge, new byte[16]);
+			}
+			else
+			{
+				ntResponse = Desl(ntHash, serverChallenge);
+				lmResponse = noLmResponse ? ntResponse : Desl(LmHash(password ?? ""), serverChallenge);
+			}
+
+			Encoding text = unicode ? Encoding.Unicode : Encoding.ASCII;
+			byte[][] fields = { lmResponse, ntResponse, text.GetBytes(domain), text.GetBytes(user), text.GetBytes(host ?? ""), new byte[0] };
+			int length = 64;
+			foreach (byte[] field in fields) length += field.Length;
+			byte[] message = new byte[length];
+			Header(message, 3);
+			int offset = 64;
+			for (int f = 0; f < fields.Length; f++)
+			{
+				PutShort(message, 12 + f * 8, fields[f].Length);
+				PutShort(message, 14 + f * 8, fields[f].Length);
+				PutInt(message, 16 + f * 8, (uint)offset);
+				Array.Copy(fields[f], 0, message, offset, fields[f].Length);
+				offset += fields[f].Length;
+			}
+			PutInt(message, 60, (flags & (Unicode | Oem | Ntlm | AlwaysSign | ExtendedSecurity | Negotiate128 | Negotiate56 | TargetInfo)) & (unicode ? ~Oem : ~0u));
+			return message;
+		}
+
+		/// <summary>The time of the challenge's target information (MsvAvTimestamp), else now.</summary>
+		private static byte[] Timestamp(byte[] targetInfo)
+		{
+			for (int at = 0; at + 4 <= targetInfo.Length;)
+			{
+				int id = targetInfo[at] | targetInfo[at + 1] << 8, size = targetInfo[at + 2] | targetInfo[at + 3] << 8;
+				if (id == 0) break;
+				if (id == 7 && size == 8) return Part(targetInfo, at + 4, 8);
+				at += 4 + size;
+			}
+			return BitConverter.GetBytes(DateTime.UtcNow.ToFileTimeUtc());
+		}
+
+		private static byte[] NtHash(string password)
+		{
+			Org.BouncyCastle.Crypto.Digests.MD4Digest md4 = new Org.BouncyCastle.Crypto.Digests.MD4Digest();
+			byte[] data = Encoding.Unicode.GetBytes(password);
+			md4.BlockUpdate(data, 0, data.Length);
+			byte[] hash = new byte[16];
+			md4.DoFinal(hash, 0);
+			return hash;
+		}
+
+		private static byte[] LmHash(string password)
+		{
+			byte[] oem = new byte[14];
+			byte[] upper = Encoding.ASCII.GetBytes(password.ToUpperInvariant());
+			Array.Copy(upper, 0, oem, 0, Math.Min(14, upper.Length));
+			byte[] magic = Encoding.ASCII.GetBytes("KGS!@#$%");
+			return Concat(Des(Part(oem, 0, 7), magic), Des(Part(oem, 7, 7), magic));
+		}
+
+		/// <summary>The 16-byte hash (zero-padded to 21) as three DES keys over the 8 bytes.</summary>
+		private static byte[] Desl(byte[] hash, byte[] data)
+		{
+			byte[] key = new byte[21];
+			Array.Copy(hash, 0, key, 0, 16);
+			return Concat(Des(Part(key, 0, 7), data), Des(Part(key, 7, 7), data), Des(Part(key, 14, 7), data));
+		}
+
+		private static byte[] Des(byte[] key7, byte[] data)
+		{
+			byte[] key = new byte[8];
+			key[0] = key7[0];
+			for (int b = 1; b < 7; b++) key[b] = (byte)(key7[b - 1] << (8 - b) | key7[b] >> b);
+			key[7] = (byte)(key7[6] << 1);
+			Org.BouncyCastle.Crypto.Engines.DesEngine des = new Org.BouncyCastle.Crypto.Engines.DesEngine();
+			des.Init(true, new Org.BouncyCastle.Crypto.Parameters.KeyParameter(key));
+			byte[] output = new byte[8];
+			des.ProcessBlock(data, 0, output, 0);
+			return output;
+		}
+
+		private static byte[] HmacMd5(byte[] key, byte[] data) { using (HMACMD5 hmac = new HMACMD5(key)) return hmac.ComputeHash(data); }
+
+		private static void Header(byte[] message, int type)
+		{
+			Array.Copy(Encoding.ASCII.GetBytes("NTLMSSP\0"), message, 8);
+			PutInt(message, 8, (uint)type);
+		}
+
+		private static void PutShort(byte[] data, int at, int value) { data[at] = (byte)value; data[at + 1] = (byte)(value >> 8); }
+		private static void PutInt(byte[] data, int at, uint value) { for (int b = 0; b < 4; b++) data[at + b] = (byte)(value >> (8 * b)); }
+		private static int GetInt(byte[] data, int at) { return data[at] | data[at + 1] << 8 | data[at + 2] << 16 | data[at + 3] << 24; }
+		private static byte[] Part(byte[] data, int at, int count) { byte[] part = new byte[count]; Array.Copy(data, at, part, 0, count); return part; }
+		private static byte[] Buffer(byte[] message, int at)
+		{
+			int length = message[at] | message[at + 1] << 8, offset = GetInt(message, at + 4);
+			return offset + length <= message.Length ? Part(message, offset, length) : new byte[0];
+		}
+		private static byte[] Concat(params byte[][] parts)
+		{
+			int length = 0;
+			foreach (byte[] part in parts) length += part.Length;
+			byte[] result = new byte[length];
+			int at = 0;
+			foreach (byte[] part in parts) { Array.Copy(part, 0, result, at, part.Length); at += part.Length; }
+			return result;
 		}
 	}
 }
