@@ -52,9 +52,9 @@ namespace GoogleCalendarProvider
 		public SimpleList<HttpHeaderSet> GetStatusRows() { return statusRows; }
 
 		/// <summary>
-		/// Works out the result's columns from its statement: the connection's columns of the
-		/// statement's table (all of them for *), or, where the statement names columns the table
-		/// doesn't have, the columns as named (text).
+		/// Works out the result's columns from its statement: the descriptions its columns carry,
+		/// else the connection's columns of the statement's table (all of them for *); a column
+		/// with no description is text.
 		/// </summary>
 		public void Initialize()
 		{
@@ -67,12 +67,14 @@ namespace GoogleCalendarProvider
 				return;
 			}
 			if (select == null) return;
-			bool known = true;
+			// Columns described by a resolver (or made with their description) keep it; otherwise
+			// the connection's columns of the table are the result's.
+			bool described = false;
 			if (select.GetColumns() != null)
 				foreach (SqlColumn c in select.GetColumns())
-					if (!(c is SqlWildcardColumn) && c.GetMetadata() != null) known = false;
-			if (known && host != null && select.GetTableName() != null) metadata = ChooseColumns(select, host, null);
-			else
+					if (!(c is SqlWildcardColumn) && c.GetMetadata() != null) described = true;
+			if (!described && host != null && select.GetTableName() != null) metadata = ChooseColumns(select, host, null);
+			else if (select.GetColumns() != null)
 			{
 				List<ColumnInfo> named = new List<ColumnInfo>();
 				foreach (SqlColumn c in select.GetColumns()) named.Add(c.GetMetadata() != null ? c.GetMetadata().GetInfo() : new ColumnInfo(c.GetColumnName(), ColumnInfo.DATA_TYPE_VARCHAR, 2000));
