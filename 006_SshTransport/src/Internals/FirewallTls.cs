@@ -38,6 +38,8 @@ namespace SshTransport
 		private int protocols = 4032;
 		private string serverName = "";
 		private bool reuseSession;
+		protected internal string alpn = "";
+		protected internal string caFiles = "";
 		private ConnectionBase engine;
 		private TlsClientProtocol protocol;
 		private ChannelClient tls;
@@ -165,6 +167,14 @@ namespace SshTransport
 				return new List<ServerName> { new ServerName(NameType.host_name, System.Text.Encoding.ASCII.GetBytes(owner.serverName)) };
 			}
 
+			protected override IList<ProtocolName> GetProtocolNames()
+			{
+				if (owner.alpn.Length == 0) return null;
+				List<ProtocolName> names = new List<ProtocolName>();
+				foreach (string name in owner.alpn.Split(',')) if (name.Trim().Length > 0) names.Add(ProtocolName.AsUtf8Encoding(name.Trim()));
+				return names;
+			}
+
 			public override TlsSession GetSessionToResume()
 			{
 				return owner.reuseSession && owner.session is TlsSessionHandle ? ((TlsSessionHandle)owner.session).Session : null;
@@ -212,7 +222,7 @@ namespace SshTransport
 					chain.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck;
 					for (int i = 1; i < serverCertificate.Certificate.Length; i++)
 						chain.ChainPolicy.ExtraStore.Add(new X509Certificate2(serverCertificate.Certificate.GetCertificateAt(i).GetEncoded()));
-					accept[0] = chain.Build(certificate);
+					accept[0] = chain.Build(certificate) || TrustedByCaFile(chain, certificate, owner.caFiles);
 					if (!accept[0])
 					{
 						status = chain.ChainStatus.Length > 0 ? chain.ChainStatus[0].StatusInformation.Trim() : "The certificate chain is not trusted.";
@@ -228,6 +238,32 @@ namespace SshTransport
 			}
 
 			public TlsCredentials GetClientCredentials(Org.BouncyCastle.Tls.CertificateRequest certificateRequest) { return null; }
+
+			/// <summary>Whether the chain ends at a root of the first CA file found (CACertFilePaths, ";"-separated PEM bundles).</summary>
+			private static bool TrustedByCaFile(X509Chain chain, X509Certificate2 certificate, string files)
+			{
+				foreach (string file in (files ?? "").Split(';'))
+				{
+					if (file.Trim().Length == 0 || !System.IO.File.Exists(file.Trim())) continue;
+					X509Certificate2Collection roots = new X509Certificate2Collection();
+					string pem = System.IO.File.ReadAllText(file.Trim());
+					const string begin = "-----BEGIN CERTIFICATE-----", end = "-----END CERTIFICATE-----";
+					for (int at = pem.IndexOf(begin); at >= 0; at = pem.IndexOf(begin, at + 1))
+					{
+						int stop = pem.IndexOf(end, at);
+						if (stop < 0) break;
+						try { roots.Add(new X509Certificate2(Convert.FromBase64String(pem.Substring(at + begin.Length, stop - at - begin.Length)))); } catch (FormatException) { }
+					}
+					chain.Reset();
+					chain.ChainPolicy.ExtraStore.AddRange(roots);
+					chain.ChainPolicy.VerificationFlags = X509VerificationFlags.AllowUnknownCertificateAuthority;
+					if (!chain.Build(certificate)) return false;
+					X509Certificate2 root = chain.ChainElements[chain.ChainElements.Count - 1].Certificate;
+					foreach (X509Certificate2 trusted in roots) if (trusted.Thumbprint == root.Thumbprint) return true;
+					return false;
+				}
+				return false;
+			}
 
 			private static bool NameMatches(X509Certificate2 certificate, string host)
 			{
@@ -258,7 +294,7 @@ namespace SshTransport
 	{
 		public SslClient(bool clientMode, bool useDefaultCredentials, int cipherStrength, string provider, int securityFlags, bool reuseSession, int chainFlags, bool includeChain) { }
 
-		public void H(string alpn) { }
+		public void H(string value) { alpn = value ?? ""; }
 		public ConnectionException f() { return ctv; }
 		public string b() { return Info(); }
 	}
@@ -271,10 +307,10 @@ namespace SshTransport
 		public void E(string tls12SignatureAlgorithms) { }
 		public void V(string tls13SignatureAlgorithms) { }
 		public void b(string tls13Groups) { }
-		public void l(string alpn) { }
+		public void l(string value) { alpn = value ?? ""; }
 		public void D(bool allowWeakDhKeys) { }
 		public void X(int bufferSize) { }
-		public void j(string caCertFilePaths) { }
+		public void j(string caCertFilePaths) { caFiles = caCertFilePaths ?? ""; }
 		public string X() { return Info(); }
 	}
 
