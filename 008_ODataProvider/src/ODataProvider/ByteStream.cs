@@ -34,7 +34,7 @@ namespace ODataProvider
 		public void gI(byte[] buffer, int offset, int count) { this.stream.Write(buffer, offset, count); }
 
 		/// <summary>The position.</summary>
-		public long MU() { return this.stream.Position; }
+		public int MU() { return (int)this.stream.Position; }
 
 		/// <summary>Skips count bytes (back when negative, on a stream that can seek); the number skipped.</summary>
 		public virtual long Seek(long count)

@@ -65,6 +65,26 @@ namespace ODataProvider
 		public static byte[] DecodeString(string text) { return JW(text); }
 
 		/// <summary>Bytes as ASCII text.</summary>
+		/// <summary>A path as given (null as empty).</summary>
+		public static string s(string path) { return path ?? ""; }
+
+		/// <summary>Bytes as text in a charset, and text as bytes in a charset.</summary>
+		public static string HS(byte[] bytes, string charset) { return bytes == null ? "" : Encoding.GetEncoding(charset).GetString(bytes); }
+		public static byte[] Hf(string text, string charset) { return text == null ? MimeContext.l : Encoding.GetEncoding(charset).GetBytes(text); }
+
+		/// <summary>The text split at the separator (trimmed if asked).</summary>
+		public static string[] K(string text, string separator, bool trim) { return Split(text, separator, trim, false); }
+
+		/// <summary>The number's decimal digits as bytes.</summary>
+		public static byte[] Ja(int value) { return Encoding.ASCII.GetBytes(value.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+
+		/// <summary>A digest of the bytes (1: MD5) as hex, in ASCII bytes.</summary>
+		public static byte[] Hw(int kind, byte[] bytes)
+		{
+			if (kind != 1) throw new DirectoryException(101, "Unsupported digest " + kind + ".");
+			using (var md5 = System.Security.Cryptography.MD5.Create()) { byte[] hash = md5.ComputeHash(bytes); return s(8, hash, 0, hash.Length, false); }
+		}
+
 		public static string Jb(byte[] bytes) { return bytes == null ? "" : Encoding.ASCII.GetString(bytes); }
 
 		/// <summary>The part of the bytes encoded (8: hex, upper or lower case), as ASCII bytes.</summary>

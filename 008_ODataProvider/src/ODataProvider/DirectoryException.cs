@@ -29,6 +29,11 @@ namespace ODataProvider
 			this.code = other != null ? other.code : -1;
 		}
 
+		public DirectoryException(Exception inner, int code, string message) : base(message, inner)
+		{
+			this.code = code;
+		}
+
 		/// <summary>The error code.</summary>
 		public int G() { return this.code; }
 

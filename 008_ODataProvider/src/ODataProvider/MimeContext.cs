@@ -16,6 +16,10 @@ namespace ODataProvider
 		/// <summary>No bytes.</summary>
 		public static readonly byte[] EmptyBytes = l;
 
+		/// <summary>A line break, and the blank line that ends a header block.</summary>
+		public static readonly byte[] t = Encoding.ASCII.GetBytes("\r\n");
+		public static readonly byte[] dxa = Encoding.ASCII.GetBytes("\r\n\r\n");
+
 		/// <summary>The error raised during the current operation, thrown when it ends.</summary>
 		protected internal DirectoryException C;
 
@@ -138,5 +142,50 @@ namespace ODataProvider
 
 		/// <summary>The bytes as text in the charset.</summary>
 		public string l(byte[] data) { return this.GetEncoding().GetString(data); }
+
+		/// <summary>A header line (name and value), folded at white space so that its lines stay within the width.</summary>
+		public string O(string name, string value, int width)
+		{
+			StringBuilder text = new StringBuilder(name);
+			int column = name.Length;
+			string[] words = (value ?? "").Split(' ');
+			for (int i = 0; i < words.Length; i++)
+			{
+				if (i > 0)
+				{
+					if (column + 1 + words[i].Length > width) { text.Append("\r\n"); column = 0; }
+					text.Append(' ');
+					column++;
+				}
+				text.Append(words[i]);
+				column += words[i].Length;
+			}
+			return text.ToString();
+		}
+
+		/// <summary>The charset names are given in (file names and paths as bytes).</summary>
+		public string b() { return this.name; }
+
+		/// <summary>A header value with its encoded words (=?charset?B|Q?text?=) decoded.</summary>
+		public string u(string value)
+		{
+			return System.Text.RegularExpressions.Regex.Replace(value ?? "", @"=\?([^?]+)\?([BbQq])\?([^?]*)\?=", m =>
+			{
+				try
+				{
+					Encoding encoding = Encoding.GetEncoding(m.Groups[1].Value);
+					if (m.Groups[2].Value.ToUpperInvariant() == "B") return encoding.GetString(Convert.FromBase64String(m.Groups[3].Value));
+					string text = m.Groups[3].Value.Replace('_', ' ');
+					var bytes = new System.Collections.Generic.List<byte>();
+					for (int i = 0; i < text.Length; i++)
+					{
+						if (text[i] == '=' && i + 2 < text.Length) { bytes.Add(Convert.ToByte(text.Substring(i + 1, 2), 16)); i += 2; }
+						else bytes.Add((byte)text[i]);
+					}
+					return encoding.GetString(bytes.ToArray());
+				}
+				catch (Exception) { return m.Value; }
+			});
+		}
 	}
 }

@@ -47,6 +47,9 @@ namespace ODataProvider
 		public void c(int index) { this.RemoveAt(index); }
 
 		/// <summary>Sets the number of entries: cuts the list or fills it with nulls.</summary>
+		/// <summary>Inserts the value at the index.</summary>
+		public void h(object value, int index) { this.Insert(index, value); }
+
 		public void h(int count)
 		{
 			if (count < this.Count) this.RemoveRange(count, this.Count - count);

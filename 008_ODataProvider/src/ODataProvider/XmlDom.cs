@@ -327,6 +327,9 @@ namespace ODataProvider
 
 		public RegexHelper(string pattern) { this.regex = new Regex(pattern); }
 
+		/// <summary>The text with every match of the pattern replaced.</summary>
+		public static string l(string text, string pattern, string replacement) { return Regex.Replace(text ?? "", pattern, replacement); }
+
 		/// <summary>Matches the text.</summary>
 		public PatternMatch q(string text) { return new PatternMatch(this.regex.Match(text)); }
 	}
