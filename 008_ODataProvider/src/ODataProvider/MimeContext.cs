@@ -45,6 +45,9 @@ namespace ODataProvider
 			this.options = options;
 		}
 
+		/// <summary>The name of the charset the component's text is in.</summary>
+		public string GetCharset() { return this.v.GetName(); }
+
 		/// <summary>The options the component was made with.</summary>
 		public object GetContext() { return this.options; }
 

@@ -24,6 +24,13 @@ namespace ODataProvider
 		public long n;
 		/// <summary>The body bytes.</summary>
 		public byte[] E = MimeContext.l;
+		/// <summary>The body, decoded from the message source on first use.</summary>
+		public byte[] GetContent()
+		{
+			if (E.Length == 0 && n > 0 && owner != null) owner.WritePart(this, false);
+			return E;
+		}
+
 		/// <summary>The charset of the content type.</summary>
 		public string elf = "";
 
