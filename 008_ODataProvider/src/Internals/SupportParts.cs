@@ -451,5 +451,24 @@ namespace ODataProvider
 		{
 			return text != null && prefix != null && text.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
 		}
+
+		/// <summary>The format with the value put in.</summary>
+		public static string Ui(string format, string value) { return string.Format(format, value); }
+
+		/// <summary>Whether the path fits the pattern, whose wildcard marker (%) stands for any run of characters.</summary>
+		public static bool es(string pattern, string path)
+		{
+			string regex = "^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace(JsonPathBuilder.WildcardMarker, ".*") + "$";
+			return path != null && System.Text.RegularExpressions.Regex.IsMatch(path, regex);
+		}
+
+		/// <summary>A text of its own with the same characters.</summary>
+		public static string bq(string value) { return value == null ? null : new string(value.ToCharArray()); }
+	}
+
+	/// <summary>The page provider a row stream reports to (registered as PAGEPROVIDER): Ln sets the title of the page.</summary>
+	internal interface PageProvider
+	{
+		void Ln(string title);
 	}
 }

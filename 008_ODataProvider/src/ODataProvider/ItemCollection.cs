@@ -23,6 +23,12 @@ namespace ODataProvider
 		/// <summary>Removes the entry at the index.</summary>
 		public void q(int index) { this.RemoveAt(index); }
 
+		/// <summary>Removes the item at the index.</summary>
+		public void s(int index) { this.RemoveAt(index); }
+
+		/// <summary>Removes the item.</summary>
+		public bool F(T item) { return this.Remove(item); }
+
 		/// <summary>The last entry, or the default when empty.</summary>
 		public T s() { return this.Count == 0 ? default(T) : this[this.Count - 1]; }
 	}
