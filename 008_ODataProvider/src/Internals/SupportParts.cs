@@ -60,8 +60,16 @@ namespace ODataProvider
 	/// the connection, parsed query, command type and fetch mode are set one by one, then it is
 	/// prepared and run; Close lets its result go.
 	/// </summary>
-	internal sealed class CachedCommand : StatementExecutor
+	internal class CachedCommand : StatementExecutor
 	{
+		/// <summary>The result as the statement gives it back (its subclasses name this step TransformResult).</summary>
+		protected internal override IResultSet ApplyResult(IResultSet result) { return TransformResult(result); }
+
+		protected internal virtual IResultSet TransformResult(IResultSet result) { return result; }
+
+		/// <summary>The statement's result as the executor runs it.</summary>
+		protected internal IResultSet ExecuteDefault() { return base.EB(); }
+
 		public void SetConnection(SharePointConnection2 connection) { SetSource(connection); }
 
 		public void SetQuery(SqlParser query) { SetParsedSQL(query); }
