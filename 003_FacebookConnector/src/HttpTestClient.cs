@@ -12,7 +12,7 @@ using DotNetXmlDocument = System.Xml.XmlDocument;
 namespace FacebookConnector
 {
 	#pragma warning disable
-	internal class HttpTestClient : OAuthHttpRequest, IConnectionListener
+	internal partial class HttpTestClient : OAuthHttpRequest, IConnectionListener
 	{
 		protected internal string ProviderBanner = "EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip";
 		private byte[] mockResponseLines = null;

@@ -14,7 +14,7 @@ namespace FacebookConnector
 	/// (Pd), with the connection settings an operation got (proxy_server, proxy_port, proxy_user,
 	/// proxy_password, timeout).
 	/// </summary>
-	internal sealed class HttpRequest
+	internal sealed partial class HttpRequest
 	{
 		internal readonly IParameterBag Settings;
 		internal string Url;

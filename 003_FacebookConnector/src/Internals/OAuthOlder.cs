@@ -17,6 +17,10 @@ namespace FacebookConnector
 		public HttpClientException(string message) : base(message)
 		{
 		}
+
+		public HttpClientException(Exception inner) : base(inner.Message, inner)
+		{
+		}
 	}
 
 	/// <summary>
@@ -160,15 +164,16 @@ namespace FacebookConnector
 			return Strings.xY(value, defaultValue);
 		}
 
-		/// <summary>URL encoding (Dc) and decoding (E).</summary>
+		/// <summary>URL encoding (Dc).</summary>
 		public static string Dc(string value)
 		{
 			return Uri.EscapeDataString(value ?? "");
 		}
 
-		public static string E(string value)
+		/// <summary>The text of a file (E): every caller passes a path (a file:// body, the test script, the runtime settings).</summary>
+		public static string E(string path)
 		{
-			return Uri.UnescapeDataString(value ?? "");
+			return System.IO.File.ReadAllText(path);
 		}
 
 		/// <summary>The values of the names of a row that fit a pattern with a * (Tj), keyed by the part the * stands for.</summary>

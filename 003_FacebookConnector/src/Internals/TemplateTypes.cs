@@ -153,6 +153,12 @@ namespace FacebookConnector
 			return key != null && TryGetValue(key, out value) ? value : null;
 		}
 
+		/// <summary>Removes a key (k).</summary>
+		public void k(string key)
+		{
+			Remove(key);
+		}
+
 		public int b()
 		{
 			return Count;
@@ -223,6 +229,12 @@ namespace FacebookConnector
 		public char R(int index)
 		{
 			return text[index];
+		}
+
+		/// <summary>The length set (N), as X.</summary>
+		public void N(int length)
+		{
+			X(length);
 		}
 
 		public void X(int length)
@@ -372,6 +384,12 @@ namespace FacebookConnector
 		public static bool V(string a, string b)
 		{
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
+		}
+
+		/// <summary>A text split at each separator (h).</summary>
+		public static string[] h(string value, string separator)
+		{
+			return value.Split(new string[] { separator }, StringSplitOptions.None);
 		}
 
 		/// <summary>The character at a place of a text builder, as a string (D).</summary>
