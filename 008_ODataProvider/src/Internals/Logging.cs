@@ -106,11 +106,15 @@ namespace ODataProvider
 		/// <summary>Writes the line when its level is within the verbosity.</summary>
 		public void a(int level, string message) { this.Write(level, message); }
 
+		public void Log(int level, string message) { this.Write(level, message); }
+
 		/// <summary>Writes the formatted line when its level is within the verbosity.</summary>
 		public void a(int level, string format, params object[] values) { this.Write(level, string.Format(format, values)); }
 
 		// The names the online cookie operation (SharePointCookieActivity) calls.
 		public static Logger getinstance(string file) { return V(file); }
+
+		public static Logger GetLogger(string file) { return V(file); }
 		public void log(int level, string format, string[] values) { this.a(level, format, (object[])values); }
 
 		/// <summary>Drops the logger of the name.</summary>

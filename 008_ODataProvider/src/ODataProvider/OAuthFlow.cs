@@ -14,26 +14,26 @@ namespace ODataProvider {
 			OAuthClient oauthManager = new OAuthClient(handler);
 			bool compatibilityModePhase2 = false;
 			string ver = StringHelper.IfEmpty(auth.GetVersion(), "1.0");
-			oauthManager.OAuthVersion = ver;
+			oauthManager.OAuthVersion(ver);
 
 			if (!StringHelper.IsNullOrEmpty(auth.GetPendingState()))
-				oauthManager.CallbackUrl = auth.GetPendingState();
+				oauthManager.CallbackUrl(auth.GetPendingState());
 			else
-				oauthManager.CallbackUrl = auth.GetCallbackUrl();
+				oauthManager.CallbackUrl(auth.GetCallbackUrl());
 
-			oauthManager.ClientId = auth.GetClientId();
-			oauthManager.ClientSecret = auth.GetClientSecret();
+			oauthManager.ClientId(auth.GetClientId());
+			oauthManager.ClientSecret(auth.GetClientSecret());
 			oauthManager.SetPendingHeader(auth.GetOtherOptions());
 			oauthManager.SetLogFile(auth.GetLogFile());
 			oauthManager.SetVerbosity(auth.GetVerbosity());
-			oauthManager.PendingSignatureName = auth.GetClientCertificate();
-			oauthManager.PendingSignatureValue = !StringHelper.IsNullOrEmpty(auth.GetNonce()) ? auth.GetNonce() : "";
-			oauthManager.PendingSignatureKey = auth.GetStateValue();
-			oauthManager.SignedParameterNames = auth.GetSessionId();
+			oauthManager.PendingSignatureName(auth.GetClientCertificate());
+			oauthManager.PendingSignatureValue(!StringHelper.IsNullOrEmpty(auth.GetNonce()) ? auth.GetNonce() : "");
+			oauthManager.PendingSignatureKey(auth.GetStateValue());
+			oauthManager.SignedParameterNames(auth.GetSessionId());
 			OAuthFlow.ApplyConnectionSettings(oauthManager, auth);
 
 			if (ver.Equals("1.0")) {
-				oauthManager.SignatureMethod = auth.GetSignMethodCode();
+				oauthManager.SignatureMethod(auth.GetSignMethodCode());
 
 				OAuthFlow.ApplyParameters(auth, oauthManager);
 				
@@ -44,15 +44,15 @@ namespace ODataProvider {
 					
 					/* Set token global in Handler */
 					if(!metadataMode && handler != null) {
-						handler.SetValue("token", oauthManager.AccessToken);
-						handler.SetValue("token_secret", oauthManager.TokenSecret);
+						handler.SetValue("token", oauthManager.AccessToken());
+						handler.SetValue("token_secret", oauthManager.TokenSecret());
 					}
 
-					auth.SetToken(oauthManager.AccessToken);
-					auth.SetTokenSecret(oauthManager.TokenSecret);
+					auth.SetToken(oauthManager.AccessToken());
+					auth.SetTokenSecret(oauthManager.TokenSecret());
 				} finally {
-					auth.SetAuthorizationHeader(oauthManager.LastResponse);
-					auth.SetDescription(oauthManager.LastRequestBody);
+					auth.SetAuthorizationHeader(oauthManager.LastResponse());
+					auth.SetDescription(oauthManager.LastRequestBody());
 
 					if (handler != null) {
 						NameValueStore optional_params = new NameValueStore();
@@ -92,14 +92,14 @@ namespace ODataProvider {
 			OAuthClient oauthManager = new OAuthClient(handler);
 			bool compatibilityModePhase2 = false;
 			string ver = StringHelper.IfEmpty(auth.GetVersion(), "1.0");
-			oauthManager.OAuthVersion = ver;
+			oauthManager.OAuthVersion(ver);
 
 			/* this code is a little weird. when signing, we want the host used to be the redirect_url
 			 * rather than the base_string_url.
 			 */
-			oauthManager.CallbackUrl = auth.GetCallbackUrl();
-			oauthManager.ClientId = auth.GetClientId();
-			oauthManager.ClientSecret = auth.GetClientSecret();
+			oauthManager.CallbackUrl(auth.GetCallbackUrl());
+			oauthManager.ClientId(auth.GetClientId());
+			oauthManager.ClientSecret(auth.GetClientSecret());
 			oauthManager.SetCredentialsInHeader(auth.IsTokenValid());
 			oauthManager.SetAssertionName(auth.GetAssertionType());
 			oauthManager.SetPendingHeader(auth.GetOtherOptions());
@@ -109,16 +109,16 @@ namespace ODataProvider {
 			OAuthFlow.ApplyConnectionSettings(oauthManager,auth);
 
 			if (ver.Equals("1.0")) {
-				oauthManager.AccessToken = auth.GetToken();
-				oauthManager.TokenSecret = auth.GetTokenSecret();
-				oauthManager.SignatureMethod = auth.GetSignMethodCode();
+				oauthManager.AccessToken(auth.GetToken());
+				oauthManager.TokenSecret(auth.GetTokenSecret());
+				oauthManager.SignatureMethod(auth.GetSignMethodCode());
 			} else if (ver.Equals("2.0")) {
 				string toSign = null;
-				oauthManager.UseJwtGrant = auth.GetUseJwt();
+				oauthManager.UseJwtGrant(auth.GetUseJwt());
 
 				if (auth.GetUseJwt()) {
 					toSign = JwtBuilder.Create(auth);
-					oauthManager.AssertionValue = toSign;
+					oauthManager.AssertionValue(toSign);
 				} else {
 					oauthManager.SetGrantType(StringHelper.IfEmpty(auth.GetGrantType(), ""));
 				}
@@ -153,25 +153,25 @@ namespace ODataProvider {
 						addCredentialsToData = false;
 				}
 
-				oauthManager.PendingSignatureName = auth.GetClientCertificate();
-				oauthManager.PendingSignatureValue = !StringHelper.IsNullOrEmpty(auth.GetNonce()) ? auth.GetNonce() : "";
-				oauthManager.PendingSignatureKey = auth.GetStateValue();
-				oauthManager.SignedParameterNames = auth.GetSessionId();
+				oauthManager.PendingSignatureName(auth.GetClientCertificate());
+				oauthManager.PendingSignatureValue(!StringHelper.IsNullOrEmpty(auth.GetNonce()) ? auth.GetNonce() : "");
+				oauthManager.PendingSignatureKey(auth.GetStateValue());
+				oauthManager.SignedParameterNames(auth.GetSessionId());
 				oauthManager.RequestAccessToken(auth.GetAccessTokenUrl(), auth.GetVerifier(), auth.GetRefreshToken(),
 						shouldEncryptSecret, useBasicAuthToGetToken, addCredentialsToData, auth.GetCustomHeaders(),
 						auth.GetParameters(), auth.GetExtraParameters());
 				compatibilityModePhase2 = false;
 
-				auth.SetToken(oauthManager.AccessToken);
-				auth.SetTokenSecret(oauthManager.TokenSecret);
+				auth.SetToken(oauthManager.AccessToken());
+				auth.SetTokenSecret(oauthManager.TokenSecret());
 
 				if(!metadataMode && handler != null) {
-					handler.SetValue("token", oauthManager.AccessToken);
-					handler.SetValue("token_secret", oauthManager.TokenSecret);
+					handler.SetValue("token", oauthManager.AccessToken());
+					handler.SetValue("token_secret", oauthManager.TokenSecret());
 				}
 			} finally {
-				auth.SetAuthorizationHeader(oauthManager.LastResponse);
-				auth.SetLocalRedirect(oauthManager.LastRequestBody);
+				auth.SetAuthorizationHeader(oauthManager.LastResponse());
+				auth.SetLocalRedirect(oauthManager.LastRequestBody());
 
 				if (handler != null) {
 					for (int i = 0; i < oauthManager.GetParameterCount(); i++) {
@@ -201,22 +201,22 @@ namespace ODataProvider {
 
 		public static string BuildSignedUrl(OAuthContext auth,string oAuthURL,string ingoingParameters) {
 			OAuthClient oauthManager = new OAuthClient(auth.GetSettings());
-			oauthManager.ClientId = auth.GetClientId();
-			oauthManager.ClientSecret = auth.GetClientSecret();
-			oauthManager.SignatureMethod = auth.GetSignMethodCode();
-			oauthManager.CallbackUrl = auth.GetCallbackUrl();
+			oauthManager.ClientId(auth.GetClientId());
+			oauthManager.ClientSecret(auth.GetClientSecret());
+			oauthManager.SignatureMethod(auth.GetSignMethodCode());
+			oauthManager.CallbackUrl(auth.GetCallbackUrl());
 			oauthManager.SetContentType(auth.GetDescription());
-			oauthManager.OAuthVersion = auth.GetVersion();
+			oauthManager.OAuthVersion(auth.GetVersion());
 
 			oauthManager.SetPendingHeader(auth.GetOtherOptions());
 			oauthManager.SetLogFile(auth.GetLogFile());
 			oauthManager.SetVerbosity(auth.GetVerbosity());
 
-			oauthManager.RsaKey = auth.GetCertificateData();
-			oauthManager.PendingSignatureName = auth.GetClientCertificate();
-			oauthManager.PendingSignatureKey = auth.GetStateValue();
-			oauthManager.PendingSignatureValue = oauthManager.PendingSignatureValue;
-			oauthManager.SignedParameterNames = oauthManager.SignedParameterNames;
+			oauthManager.RsaKey(auth.GetCertificateData());
+			oauthManager.PendingSignatureName(auth.GetClientCertificate());
+			oauthManager.PendingSignatureKey(auth.GetStateValue());
+			oauthManager.PendingSignatureValue(oauthManager.PendingSignatureValue());
+			oauthManager.SignedParameterNames(oauthManager.SignedParameterNames());
 			OAuthFlow.ApplyConnectionSettings(oauthManager,auth);
 
 			try {
@@ -225,8 +225,8 @@ namespace ODataProvider {
 				throw new ClientException(x);
 			}
 
-			oauthManager.AccessToken = auth.GetToken();
-			oauthManager.TokenSecret = auth.GetTokenSecret();
+			oauthManager.AccessToken(auth.GetToken());
+			oauthManager.TokenSecret(auth.GetTokenSecret());
 
 			String response = oauthManager.AppendAuthentication(oAuthURL, ingoingParameters);
 			return response;
@@ -468,7 +468,7 @@ namespace ODataProvider {
 				throw new ClientException("The User and Password are required for the Password grant type.");
 
 			OAuthClient token = new OAuthClient(b);
-			token.OAuthVersion = "2.0";
+			token.OAuthVersion("2.0");
 			token.SetHideRequestFromLog(a.GetHideRequestFromLogFile());
 			OAuthFlow.ApplyConnectionSettings(token, a);
 
@@ -477,11 +477,11 @@ namespace ODataProvider {
 			if(!StringHelper.IsNullOrEmpty(encMethod) && encMethod.Equals("useBasicAuthToGetToken"))
 				useBasicAuthToGetToken = true;
 
-			token.ClientId = a.GetClientId();
-			token.ClientSecret = a.GetClientSecret();
+			token.ClientId(a.GetClientId());
+			token.ClientSecret(a.GetClientSecret());
 
 			token.RequestTokenByPassword(a.GetAccessTokenUrl(), a.GetUser(), a.GetPassword(), a.GetScope(),a.GetParameters(), useBasicAuthToGetToken);
-			a.SetAuthorizationHeader(token.LastResponse);
+			a.SetAuthorizationHeader(token.LastResponse());
 
 			NameValueStore parameters = new NameValueStore();
 			IEnumerator iter = token.GetParameters().GetEnumerator();
@@ -490,8 +490,8 @@ namespace ODataProvider {
 				parameters.Set(p.GetToken(), p.GetSecret());
 			}
 			a.SetParameters(parameters);
-			a.SetToken(token.AccessToken);
-			a.SetTokenSecret(token.TokenSecret);
+			a.SetToken(token.AccessToken());
+			a.SetTokenSecret(token.TokenSecret());
 
 			if(parameters.ContainsKey("expires_in"))
 				a.SetTokenExpiresIn(StringHelper.ToInt((string)parameters.Get("expires_in"), -1));

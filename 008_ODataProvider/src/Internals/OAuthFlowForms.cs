@@ -1,0 +1,114 @@
+using System;
+using System.Collections.Generic;
+
+namespace ODataProvider
+{
+	// The readable names the OAuth flow (OAuthFlow.cs, another version's naming) calls, beside the
+	// members they stand for.
+
+	internal static partial class StringHelper
+	{
+		/// <summary>The text, or the default when it is empty (sB).</summary>
+		public static string IfEmpty(string text, string defaultValue) { return sB(text, defaultValue); }
+
+		/// <summary>The text as a number, or the default (ss).</summary>
+		public static int ToInt(string text, int defaultValue) { return ss(text, defaultValue); }
+
+		/// <summary>The text as a flag, or the default (sh).</summary>
+		public static bool ToBool(string text, bool defaultValue) { return sh(text, defaultValue); }
+
+		/// <summary>Whether the text holds the other.</summary>
+		public static bool Contains(string text, string part) { return text != null && part != null && text.Contains(part); }
+
+		/// <summary>Sets the item's value under the name.</summary>
+		public static void SetProperty(BuilderState item, string name, string value) { item.AI(name, value); }
+
+		/// <summary>The item's values whose names fit the pattern (prefix*), under the rest of their names (UZ).</summary>
+		public static NameValueStore FilterByPattern(BuilderState item, string pattern) { return UZ(item, pattern); }
+
+		/// <summary>The text percent-encoded for a URL.</summary>
+		public static string UrlEncode(string text) { return Uri.EscapeDataString(text ?? ""); }
+
+		public static DateTime Now() { return DateTime.Now; }
+
+		public static DateTime AddSeconds(DateTime time, int seconds) { return time.AddSeconds(seconds); }
+
+		/// <summary>-1, 0 or 1 as the first time is before, at or after the second.</summary>
+		public static int Compare(DateTime first, DateTime second) { return first.CompareTo(second); }
+	}
+
+	internal static partial class StringHelper
+	{
+		/// <summary>The text (a page given in a setting) with no null.</summary>
+		public static string Normalize(string text) { return text ?? ""; }
+
+		/// <summary>The text's UTF-8 bytes, and bytes, in base64url without padding (the parts of a JWT).</summary>
+		public static string bT(string text) { return bs(WE(text ?? "")); }
+		/// <summary>A value the callback relay sent encoded (melmetro=true): base64 (or base64url) of its UTF-8 text.</summary>
+		public static string bY(string text)
+		{
+			string value = (text ?? "").Replace('-', '+').Replace('_', '/');
+			return Wq(Convert.FromBase64String(value.PadRight(value.Length + (4 - value.Length % 4) % 4, '=')));
+		}
+
+		public static string bs(byte[] data) { return Convert.ToBase64String(data ?? new byte[0]).TrimEnd('=').Replace('+', '-').Replace('/', '_'); }
+	}
+
+	internal static partial class TextHelper
+	{
+		public static string Substring(string text, int start) { return text.Substring(start); }
+
+		/// <summary>The text from the start up to (not including) the end.</summary>
+		public static string Substring(string text, int start, int end) { return text.Substring(start, end - start); }
+	}
+
+	internal static class OAuthFlowForms
+	{
+		/// <summary>The item's (first) value under the name (Dk).</summary>
+		public static string GetProperty(this BuilderState item, string name) { return item.Dk(name); }
+
+		/// <summary>The item's names that fit the pattern (prefix*).</summary>
+		public static string[] GetPropertyNames(this BuilderState item, string pattern)
+		{
+			string prefix = pattern.TrimEnd('*');
+			List<string> names = new List<string>();
+			foreach (string name in item.Dw())
+				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) names.Add(name);
+			return names.ToArray();
+		}
+
+		public static void Set(this NameValueStore store, string name, object value) { store.s(name, value); }
+
+		public static object Get(this NameValueStore store, string name) { return store.r(name); }
+
+		public static int Count(this NameValueStore store) { return store.Count; }
+
+		public static KeyEnumerator GetKeys(this NameValueStore store) { return store.i(); }
+
+		/// <summary>Removes the characters from the start up to (not including) the end.</summary>
+		public static void a(this CamlStringBuilder builder, int start, int end) { string text = builder.ToString(); builder.V(start); builder.vQ(text.Substring(end)); }
+
+		public static bool HasMoreElements(this KeyEnumerator keys) { return keys.Dn(); }
+
+		public static object NextElement(this KeyEnumerator keys) { return keys.DS(); }
+
+		/// <summary>Sets an output value of the operation's item (LD).</summary>
+		public static void SetValue(this CommandArguments arguments, string name, string value) { arguments.LD(name, value); }
+
+		/// <summary>The (first) input under the name (DL).</summary>
+		public static string GetValue(this CommandArguments arguments, string name) { return arguments.DL(name); }
+
+		/// <summary>The item of the inputs (Qt).</summary>
+		public static BuilderState GetValues(this CommandArguments arguments) { return arguments.Qt(); }
+
+		/// <summary>Pushes the output item as a row (Qy).</summary>
+		public static void Flush(this CommandArguments arguments) { arguments.Qy(); }
+
+		/// <summary>Sets the status and its message on the output item.</summary>
+		public static void SetStatus(this CommandArguments arguments, string status, string message)
+		{
+			arguments.LD("status", status);
+			arguments.LD("message", message);
+		}
+	}
+}
