@@ -127,14 +127,34 @@ namespace ODataProvider
 	/// </summary>
 	internal sealed class JsonTokenReader
 	{
-		private readonly IEventHandler handler;
+		private IEventHandler handler;
 		private readonly StringBuilder pending = new StringBuilder();
 		private string options = "";
+		private bool flag = true;
 
 		public JsonTokenReader(IEventHandler handler)
 		{
 			this.handler = handler;
 		}
+
+		// The forms the tables feed reader calls: made without a handler, then given one (n); a flag
+		// it turns off as it does the XML reader's (M); settings (V); the next characters (q); the end
+		// of a piece of input (k); a reset (V()).
+		public JsonTokenReader() { }
+
+		public void n(IEventHandler handler) { this.handler = handler; }
+
+		public void M(bool value) { this.flag = value; }
+
+		public void V(string setting) { Configure(setting); }
+
+		public void q(char[] buffer, int offset, int count) { Parse(buffer, offset, count); }
+
+		/// <summary>Reads what has arrived (a complete document is reported).</summary>
+		public void k() { Parse(new char[0], 0, 0); }
+
+		/// <summary>Drops what was read of an unfinished document.</summary>
+		public void V() { pending.Length = 0; }
 
 		/// <summary>Takes the reader's settings (name=value).</summary>
 		public void Configure(string setting) { options = setting; }

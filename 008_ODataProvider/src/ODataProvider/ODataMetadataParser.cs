@@ -936,5 +936,16 @@ namespace ODataProvider
 		public void OnDocumentEnd()
 		{
 		}
-	}
+	
+		// The content sink the REST response handler feeds (IMetadataContentSink), under this reader's names.
+		void IMetadataContentSink.tD(string url) { OnDocumentNameChanged(url); }
+		void IMetadataContentSink.tv(bool value) { OnFlagChanged(value); }
+		void IMetadataContentSink.tJ(HttpRequestHandler handler) { OnContextChanged(handler); }
+		void IMetadataContentSink.tn(string charset) { SetCharset(charset); }
+		void IMetadataContentSink.tf(string contentType) { SetPayloadFormat2(contentType); }
+		void IMetadataContentSink.tt(string version) { ForwardText(version); }
+		void IMetadataContentSink.gx(char[] buffer, int offset, int count) { HandleCharacters(buffer, offset, count); }
+		bool IMetadataContentSink.fy() { return ShouldStopReading(); }
+		void IMetadataContentSink.fo() { FinalizeModel(); }
+}
 }

@@ -543,5 +543,16 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
 
   public void OnCollection(ValueList<BuilderState> items) {
   }
+
+		// The content sink the REST response handler feeds (IMetadataContentSink), under this reader's names.
+		void IMetadataContentSink.tD(string url) { SetRequestUrl(url); }
+		void IMetadataContentSink.tv(bool value) { SetUseContext(value); }
+		void IMetadataContentSink.tJ(HttpRequestHandler handler) { SetResponseContext(handler); }
+		void IMetadataContentSink.tn(string charset) { SetCharset(charset); }
+		void IMetadataContentSink.tf(string contentType) { SetFormat(contentType); }
+		void IMetadataContentSink.tt(string version) { SetVersion(version); }
+		void IMetadataContentSink.gx(char[] buffer, int offset, int count) { ProcessChars(buffer, offset, count); }
+		bool IMetadataContentSink.fy() { return HasMore(); }
+		void IMetadataContentSink.fo() { Finish(); }
 }
 }

@@ -648,6 +648,25 @@ namespace ODataProvider
       {
 
       }
-   }
+   
+		// The elements the JSON token reader reports (IEventHandler): an array item ("array") is the unnamed element.
+		void IEventHandler.OnStartElement(string name) { OnJsonName(name == "array" ? "" : name); }
+		void IEventHandler.AppendText(string value) { OnCharacters(value); }
+		void IEventHandler.EndElement(string name) { OnJsonValue(name == "array" ? "" : name); }
+		void IEventHandler.OnWarning(int code, string message) { OnError(code, message); }
+		void IEventHandler.OnDoctype(string value) { OnDocType(value); }
+		void IEventHandler.OnEntity(string name) { OnEvalEntity(name, new string[0]); }
+
+		// The content sink the REST response handler feeds (IMetadataContentSink), under this reader's names.
+		void IMetadataContentSink.tD(string url) { SetMetadataUri(url); }
+		void IMetadataContentSink.tv(bool value) { SetUseHeaders(value); }
+		void IMetadataContentSink.tJ(HttpRequestHandler handler) { SetHeaderSource(handler); }
+		void IMetadataContentSink.tn(string charset) { SetCharset(charset); }
+		void IMetadataContentSink.tf(string contentType) { SetContentType(contentType); }
+		void IMetadataContentSink.tt(string version) { AppendText(version); }
+		void IMetadataContentSink.gx(char[] buffer, int offset, int count) { Write(buffer, offset, count); }
+		bool IMetadataContentSink.fy() { return IsDone(); }
+		void IMetadataContentSink.fo() { FlushEntries(); }
+}
 
 }
