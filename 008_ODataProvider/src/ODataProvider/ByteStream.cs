@@ -15,14 +15,18 @@ namespace ODataProvider
 
 		public ByteStream(Stream stream) { this.stream = stream; }
 
-		/// <summary>Reads up to count bytes; the number read, 0 at the end.</summary>
-		public int gC(byte[] buffer, int offset, int count) { return this.stream.Read(buffer, offset, count); }
+		/// <summary>Reads up to count bytes; the number read, -1 at the end (as the component readers test it: BoundaryStream).</summary>
+		public int gC(byte[] buffer, int offset, int count)
+		{
+			int read = this.stream.Read(buffer, offset, count);
+			return read == 0 && count > 0 ? -1 : read;
+		}
 
 		/// <summary>Reads up to count bytes; the number read, 0 at the end.</summary>
 		public virtual int ReadBuffer(byte[] buffer, int offset, int count) { return this.gC(buffer, offset, count); }
 
 		/// <summary>Reads into the whole buffer; the number read.</summary>
-		public virtual int Read(byte[] buffer) { return this.gC(buffer, 0, buffer.Length); }
+		public virtual int Read(byte[] buffer) { return this.ReadBuffer(buffer, 0, buffer.Length); }
 
 		/// <summary>Reads into the whole buffer; the number read.</summary>
 		public int MJ(byte[] buffer) { return this.Read(buffer); }
