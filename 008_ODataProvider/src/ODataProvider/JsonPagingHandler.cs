@@ -41,7 +41,7 @@ internal class JsonPagingHandler : BatchWriter, IEventHandler {
     e();
   }
 
-  public void HandlePropertyName(String token) {
+  public override void f(String token) {
     if (token.Equals("__next") || token.Equals("odata.nextLink") || token.Equals("@odata.nextLink")) {
       String path = ahm.ToString();
       if (path.Equals("/json/d/__next") || path.Equals("/json/odata.nextLink") || path.Equals("/json/@odata.nextLink")) {

@@ -58,6 +58,10 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
   public void OnResponse(ValueList<BuilderState> response) {
   } // OnResponse
 
+  // The rows of the error reply as the reader hands them on (IRequestEvents).
+  void IJsonReaderEvents.OnEvent(CommandArguments args) { ThrowError(args); }
+  void IJsonReaderEvents.OnCollection(ValueList<BuilderState> items) { OnResponse(items); }
+
   public string GetDescription() {
     string t = "";
     return t;

@@ -194,7 +194,7 @@ namespace ODataProvider {
 
 		private bool pendingApplied = false;
 
-		private NameValueStore columnIndexes = new NameValueStore();
+		protected internal NameValueStore columnIndexes = new NameValueStore();
 
 		internal ValueList<BuilderState> pendingItems = null;
 
