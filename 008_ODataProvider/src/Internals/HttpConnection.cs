@@ -1088,6 +1088,16 @@ namespace ODataProvider
 		public string N() { return Encoding.UTF8.GetString(this.body.ToArray()); }
 
 		/// <summary>The body of the response to the request, sent with the method, as UTF-8 text.</summary>
+		/// <summary>The body of a POST (the digest request of the REST service).</summary>
+		public string P(HttpRequestHandler handler) { return N(handler, "POST"); }
+
+		/// <summary>The body of the response to the method, as text in the charset (UTF-8 when none is given).</summary>
+		public string m(HttpRequestHandler handler, string method, string charset)
+		{
+			byte[] data = h(handler, method);
+			return (StringHelper.GD(charset) ? Encoding.UTF8 : Encoding.GetEncoding(charset)).GetString(data ?? new byte[0]);
+		}
+
 		public string N(HttpRequestHandler handler, string method)
 		{
 			this.h(handler, method);

@@ -54,6 +54,26 @@ namespace ODataProvider
 		public static string bs(byte[] data) { return Convert.ToBase64String(data ?? new byte[0]).TrimEnd('=').Replace('+', '-').Replace('/', '_'); }
 	}
 
+	internal static partial class StringHelper
+	{
+		// The forms the REST service and its readers call.
+
+		/// <summary>The text as a number in the culture, or the default.</summary>
+		public static double R(string text, double defaultValue, System.Globalization.CultureInfo culture)
+		{
+			double value;
+			return double.TryParse(text, System.Globalization.NumberStyles.Float, culture, out value) ? value : defaultValue;
+		}
+
+		public static double q(string text, double defaultValue, System.Globalization.CultureInfo culture) { return R(text, defaultValue, culture); }
+
+		/// <summary>Whether the text is a whole number.</summary>
+		public static bool WO(string text) { long value; return long.TryParse(text, out value); }
+
+		/// <summary>The comma-separated items of the text (trimmed if asked).</summary>
+		public static string[] Us(string text, bool trim) { return ByteUtils.Split(text, ",", trim, false); }
+	}
+
 	internal static partial class TextHelper
 	{
 		public static string Substring(string text, int start) { return text.Substring(start); }
@@ -87,6 +107,14 @@ namespace ODataProvider
 
 		/// <summary>Removes the characters from the start up to (not including) the end.</summary>
 		public static void a(this CamlStringBuilder builder, int start, int end) { string text = builder.ToString(); builder.V(start); builder.vQ(text.Substring(end)); }
+
+		public static bool Contains<TValue>(this StringDictionary<string, TValue> map, string key) { return key != null && map.ContainsKey(key); }
+
+		/// <summary>The index of the text in the builder's text, or -1.</summary>
+		public static int h(this CamlStringBuilder builder, string text) { return builder.ToString().IndexOf(text, StringComparison.Ordinal); }
+
+		/// <summary>Sets the output value under the name at the index (UH).</summary>
+		public static void Ug(this CommandArguments arguments, string name, string value, int index) { arguments.Qk().UH(name, value, index); }
 
 		public static bool HasMoreElements(this KeyEnumerator keys) { return keys.Dn(); }
 

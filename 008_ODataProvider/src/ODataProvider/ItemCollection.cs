@@ -29,6 +29,15 @@ namespace ODataProvider
 		/// <summary>Removes the item.</summary>
 		public bool F(T item) { return this.Remove(item); }
 
+		/// <summary>The item at the index.</summary>
+		public T h(int index) { return this[index]; }
+
+		/// <summary>Inserts the item at the index.</summary>
+		public void r(T item, int index) { this.Insert(index, item); }
+
+		/// <summary>Sorts by a comparer of items (the metadata entries compare themselves so).</summary>
+		public void Sort(System.Collections.IComparer comparer) { base.Sort((x, y) => comparer.Compare(x, y)); }
+
 		/// <summary>The last entry, or the default when empty.</summary>
 		public T s() { return this.Count == 0 ? default(T) : this[this.Count - 1]; }
 	}

@@ -140,6 +140,8 @@ internal class TokenPair {
    {
       public TableSchema Element = null;
       public SortInfo Sort = null;
+      /// <summary>The property (the metadata parser's name of Sort).</summary>
+      public SortInfo dot { get { return Sort; } set { Sort = value; } }
       public string Text = "";
    }
 
