@@ -85,26 +85,7 @@ namespace ceo190K {
 		/// <summary>Reads the rest and publishes the rows.</summary>
 		public void x() {
 			parser.h(true);
-			foreach (object item in ail) {
-				IOH values = (IOH)item;
-				if (documentValues) {
-					foreach (string name in outside.Keys()) {
-						Set(values, name, Convert.ToString(outside.p(name)));
-					}
-				}
-				while (values.u() < aik.o()) {
-					values.Add(null);
-				}
-				IrX published = settings.qX();
-				published.nv(true);
-				published.nk(aik);
-				published.nz(values);
-				if (owner != null) {
-					owner.cy(settings);
-				} else {
-					settings.qP();
-				}
-			}
+			Publish(ail, documentValues ? outside : null, aik, settings, owner);
 			ail = new IOH();
 			outside.Clear();
 		}
@@ -217,6 +198,11 @@ namespace ceo190K {
 		}
 
 		private void Set(IOH values, string column, string value) {
+			Set(aik, values, column, value);
+		}
+
+		/// <summary>Puts a value in a row at its column's place (aik), a new column at the end.</summary>
+		internal static void Set(IOj aik, IOH values, string column, string value) {
 			if (!aik.ContainsKey(column)) {
 				aik.j(column, aik.o());
 			}
@@ -225,6 +211,30 @@ namespace ceo190K {
 				values.Add(null);
 			}
 			values[place] = value;
+		}
+
+		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
+		internal static void Publish(IOH rows, IOj outside, IOj aik, IKd settings, VA owner) {
+			foreach (object item in rows) {
+				IOH values = (IOH)item;
+				if (outside != null) {
+					foreach (string name in outside.Keys()) {
+						Set(aik, values, name, Convert.ToString(outside.p(name)));
+					}
+				}
+				while (values.u() < aik.o()) {
+					values.Add(null);
+				}
+				IrX published = settings.qX();
+				published.nv(true);
+				published.nk(aik);
+				published.nz(values);
+				if (owner != null) {
+					owner.cy(settings);
+				} else {
+					settings.qP();
+				}
+			}
 		}
 
 		/// <summary>Writes an array inside a row back as JSON text, event by event.</summary>

@@ -57,26 +57,7 @@ namespace ceo190K {
 		/// <summary>Publishes the rows read.</summary>
 		public void ev() {
 			B = rows.u();
-			foreach (object item in rows) {
-				IOH values = (IOH)item;
-				if (documentValues) {
-					foreach (string name in outside.Keys()) {
-						Set(values, name, Convert.ToString(outside.p(name)));
-					}
-				}
-				while (values.u() < aik.o()) {
-					values.Add(null);
-				}
-				IrX published = settings.qX();
-				published.nv(true);
-				published.nk(aik);
-				published.nz(values);
-				if (owner != null) {
-					owner.cy(settings);
-				} else {
-					settings.qP();
-				}
-			}
+			VK.Publish(rows, documentValues ? outside : null, aik, settings, owner);
 			rows.Clear();
 		}
 
@@ -149,14 +130,7 @@ namespace ceo190K {
 		}
 
 		private void Set(IOH values, string column, string value) {
-			if (!aik.ContainsKey(column)) {
-				aik.j(column, aik.o());
-			}
-			int place = (int)aik.p(column);
-			while (values.u() <= place) {
-				values.Add(null);
-			}
-			values[place] = value;
+			VK.Set(aik, values, column, value);
 		}
 	}
 
