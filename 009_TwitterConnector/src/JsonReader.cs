@@ -310,7 +310,7 @@ namespace Twitter.Connector
             }
         }
 
-        private static void Quote(string s, StringBuilder sb)
+        internal static void Quote(string s, StringBuilder sb)
         {
             sb.Append('"');
             foreach (char c in s)

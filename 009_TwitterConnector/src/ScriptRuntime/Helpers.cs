@@ -273,27 +273,9 @@ namespace Twitter.Connector
         {
             if (text == null)
                 return "";
-            StringBuilder sb = new StringBuilder(text.Length);
-            foreach (char c in text)
-            {
-                switch (c)
-                {
-                    case '"': sb.Append("\\\""); break;
-                    case '\\': sb.Append("\\\\"); break;
-                    case '\n': sb.Append("\\n"); break;
-                    case '\r': sb.Append("\\r"); break;
-                    case '\t': sb.Append("\\t"); break;
-                    case '\b': sb.Append("\\b"); break;
-                    case '\f': sb.Append("\\f"); break;
-                    default:
-                        if (c < ' ')
-                            sb.Append("\\u").Append(((int)c).ToString("x4"));
-                        else
-                            sb.Append(c);
-                        break;
-                }
-            }
-            return sb.ToString();
+            StringBuilder sb = new StringBuilder(text.Length + 2);
+            JsonReader.Quote(text, sb);
+            return sb.ToString(1, sb.Length - 2);
         }
     }
 
