@@ -222,25 +222,3 @@ namespace GoogleCalendarProvider
 		}
 	}
 }
-
-namespace GoogleCalendarProvider
-{
-	/// <summary>
-	/// CACHE RENAME's action: renames the cache table. The engine's ALTER TABLE has no RENAME
-	/// TABLE action to write it with (requested), so setting it on a statement refuses.
-	/// </summary>
-	internal sealed class ReNameTableAction
-	{
-		public readonly SqlTable NewTable;
-
-		public ReNameTableAction(SqlTable newTable) { NewTable = newTable; }
-	}
-
-	internal static class AlterTableNames
-	{
-		public static void SetAlterTableAction(this SqlAlterTableStatement statement, ReNameTableAction action)
-		{
-			throw new NotSupportedException(MessageFormatter2.D("The cache table can't be renamed to [{0}]: the SQL engine has no RENAME TABLE action.", action.NewTable.GetName()));
-		}
-	}
-}
