@@ -275,7 +275,7 @@ namespace FacebookConnector
 			return node.Kind == SerializerKind.String ? Quote(node.Text) : node.Text;
 		}
 
-		private static string Quote(string s)
+		internal static string Quote(string s)
 		{
 			StringBuilder b = new StringBuilder("\"");
 			foreach (char c in s)

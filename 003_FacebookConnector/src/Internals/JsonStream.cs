@@ -91,13 +91,6 @@ namespace FacebookConnector
 			akh = ajz.G() > 0;
 		}
 
-		/// <summary>The repeat paths.</summary>
-		public void SetRepeatPaths(IEnumerable<string> paths)
-		{
-			aka = new ItemList<string>();
-			foreach (string path in paths) aka.Add(V.d(path));
-		}
-
 		/// <summary>Text of the body.</summary>
 		public void Write(string text)
 		{
@@ -215,9 +208,6 @@ namespace FacebookConnector
 
 		/// <summary>Counts the rows written.</summary>
 		protected internal void l() { rows++; }
-
-		/// <summary>The number of rows written.</summary>
-		public int GetRowCount() { return rows; }
 
 		/// <summary>Writes each finished row into the context's output row and pushes it, or hands it to the listener.</summary>
 		protected internal virtual void FlushPending()
@@ -599,7 +589,7 @@ namespace FacebookConnector
 				int top = Open.Count - 1;
 				if (Open[top]) Text.Append(',');
 				Open[top] = true;
-				if (InObject && !Strings.vN(name)) Text.Append(Quote(name)).Append(':');
+				if (InObject && !Strings.vN(name)) Text.Append(XmlEmitter.Quote(name)).Append(':');
 			}
 
 			private bool InObject { get { return kinds.Count > 0 && kinds[kinds.Count - 1] == '{'; } }
@@ -625,20 +615,8 @@ namespace FacebookConnector
 			public void Value(string name, string value)
 			{
 				Member(name);
-				Text.Append(value == null ? "null" : Quote(value));
+				Text.Append(value == null ? "null" : XmlEmitter.Quote(value));
 				if (!Started) Started = true;
-			}
-
-			private static string Quote(string s)
-			{
-				StringBuilder b = new StringBuilder("\"");
-				foreach (char c in s)
-				{
-					if (c == '"' || c == '\\') b.Append('\\').Append(c);
-					else if (c < ' ') b.Append("\\u").Append(((int)c).ToString("x4"));
-					else b.Append(c);
-				}
-				return b.Append('"').ToString();
 			}
 		}
 	}
