@@ -97,13 +97,7 @@ namespace GoogleSheets {
 				request.ContentLength = data.Length;
 				using (Stream stream = request.GetRequestStream()) stream.Write(data, 0, data.Length);
 			}
-			HttpWebResponse response;
-			try {
-				response = (HttpWebResponse)request.GetResponse();
-			} catch (WebException e) {
-				response = e.Response as HttpWebResponse;
-				if (response == null) throw new ApiException("500", e.Message);
-			}
+			HttpWebResponse response = Respond(request);
 			using (response) {
 				StatusCode = (int)response.StatusCode;
 				ResponseText = "HTTP/" + response.ProtocolVersion + " " + StatusCode + " " + response.StatusDescription;
@@ -113,6 +107,17 @@ namespace GoogleSheets {
 				using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8)) text = reader.ReadToEnd();
 				if (StatusCode >= 400) throw new ApiException(ErrorContext.fP(StatusCode), text);
 				return text;
+			}
+		}
+
+		/// <summary>The response, also one with an error status; a failure without one throws.</summary>
+		private static HttpWebResponse Respond(HttpWebRequest request) {
+			try {
+				return (HttpWebResponse)request.GetResponse();
+			} catch (WebException e) {
+				HttpWebResponse response = e.Response as HttpWebResponse;
+				if (response == null) throw new ApiException("500", e.Message);
+				return response;
 			}
 		}
 
@@ -131,13 +136,7 @@ namespace GoogleSheets {
 				request.ContentType = "application/atom+xml";
 				using (Stream stream = request.GetRequestStream()) stream.Write(data, 0, data.Length);
 			}
-			HttpWebResponse response;
-			try {
-				response = (HttpWebResponse)request.GetResponse();
-			} catch (WebException e) {
-				response = e.Response as HttpWebResponse;
-				if (response == null) throw new ApiException("500", e.Message);
-			}
+			HttpWebResponse response = Respond(request);
 			using (response) {
 				StatusCode = (int)response.StatusCode;
 				ResponseText = "HTTP/" + response.ProtocolVersion + " " + StatusCode + " " + response.StatusDescription;

@@ -174,7 +174,7 @@ namespace GoogleSheets {
 
 		public ItemList qa() {
 			ItemList children = new ItemList();
-			foreach (KeyValuePair<string, object> child in Members(Current())) children.Add(new JsonNode(child.Key, Text(child.Value)));
+			foreach (KeyValuePair<string, object> child in JsonReader.Members(Current())) children.Add(new JsonNode(child.Key, Text(child.Value)));
 			return children;
 		}
 
@@ -217,7 +217,7 @@ namespace GoogleSheets {
 				int n;
 				if (!int.TryParse(step.Substring(1, step.Length - 2), NumberStyles.Integer, CultureInfo.InvariantCulture, out n)) return null;
 				if (zeroBased) n++;
-				List<KeyValuePair<string, object>> members = Members(node);
+				List<KeyValuePair<string, object>> members = JsonReader.Members(node);
 				if (n < 1 || n > members.Count) return null;
 				return members[n - 1];
 			}
@@ -227,14 +227,6 @@ namespace GoogleSheets {
 			return new KeyValuePair<string, object>(step, value);
 		}
 
-		private static List<KeyValuePair<string, object>> Members(object node) {
-			List<KeyValuePair<string, object>> members = new List<KeyValuePair<string, object>>();
-			IDictionary<string, object> map = node as IDictionary<string, object>;
-			if (map != null) foreach (KeyValuePair<string, object> member in map) members.Add(member);
-			object[] items = node as object[];
-			if (items != null) for (int i = 0; i < items.Length; i++) members.Add(new KeyValuePair<string, object>("[" + (i + 1) + "]", items[i]));
-			return members;
-		}
 
 		private static string PathOf(List<KeyValuePair<string, object>> steps) {
 			StringBuilder text = new StringBuilder("/json");

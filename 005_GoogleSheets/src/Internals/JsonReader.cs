@@ -85,7 +85,7 @@ namespace GoogleSheets {
 			return value;
 		}
 
-		private static List<KeyValuePair<string, object>> Members(object node) {
+		internal static List<KeyValuePair<string, object>> Members(object node) {
 			List<KeyValuePair<string, object>> members = new List<KeyValuePair<string, object>>();
 			IDictionary<string, object> map = node as IDictionary<string, object>;
 			if (map != null) foreach (KeyValuePair<string, object> member in map) members.Add(member);

@@ -270,7 +270,6 @@ namespace GoogleSheets {
 		public string C() { return path; }
 		public void ya(string value) { path = value ?? ""; }
 		public ArchiveStream Rh() { return stream; }
-		public void SetStream(ArchiveStream value) { stream = value; }
 		public DateTime F() { return modified; }
 		public void p(DateTime value) { modified = value; }
 		public void F(int value) { attributes = value; }
@@ -289,7 +288,6 @@ namespace GoogleSheets {
 		public byte[] RR() { return salt; }
 		public void yT(byte[] value) { salt = value; }
 		public void C(int value) { method = value; }
-		public int GetMethod() { return method; }
 		public void yy(long value) { compressedSize = value; }
 		public void yx(long value) { size = value; }
 		public void yU(long value) { crc = value; }
