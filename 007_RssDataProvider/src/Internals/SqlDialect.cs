@@ -220,9 +220,6 @@ namespace RssDataProvider
             if (level <= ate) warnings.Add(string.IsNullOrEmpty(code) ? message : code + ": " + message);
         }
 
-        /// <summary>The warnings logged.</summary>
-        public IList<string> GetWarnings() { return warnings; }
-
         /// <summary>The result columns of a reader: names, types from their .NET types, tables from the statement.</summary>
         protected internal virtual ItemList<MetaInfo> ReadMetaInfos(IDataReader reader, SqlStatement statement)
         {
