@@ -43,10 +43,6 @@ namespace ceo190K {
 		public void H(string setting) { }
 		public void j(char[] buffer, int offset, int length) { pending.Append(buffer, offset, length); }
 		public void j(string text) { pending.Append(text); }
-		public int D() { return names.Count; }
-		public string E(int index) { return index >= 0 && index < names.Count ? names[index] : ""; }
-		public int X() { return mode; }
-		public void X(int valueMode) { mode = valueMode; }
 		public void G() {
 			pending.Length = 0;
 			frames.Clear();
