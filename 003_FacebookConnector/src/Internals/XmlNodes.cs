@@ -56,14 +56,6 @@ namespace FacebookConnector
 			}
 		}
 
-		public void Clear()
-		{
-			text.Length = 0;
-			open.Clear();
-			tagOpen = false;
-			started = false;
-		}
-
 		private void CloseTag()
 		{
 			if (!tagOpen) return;
