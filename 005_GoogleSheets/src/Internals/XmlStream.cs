@@ -97,9 +97,6 @@ namespace GoogleSheets {
 			FlushPending();
 		}
 
-		/// <summary>The number of rows written.</summary>
-		public int GetRowCount() { return rows; }
-
 		public virtual void ResetValueMap(ExpressionList<string> columns) {
 			l = new JsonObjectMap();
 			for (int i = 0; i < columns.GetCount(); i++) l.p(Normalize(columns.ItemAt(i), c), "");

@@ -279,7 +279,6 @@ namespace GoogleSheets {
 		public string Rm() { return password; }
 		public void yd(string value) { password = value ?? ""; }
 		public int A() { return algorithm; }
-		public void SetEncryptionAlgorithm(int value) { algorithm = value; }
 		public bool R() { return uniqueKeys; }
 		public void L(bool value) { uniqueKeys = value; }
 		public int p() { return level; }
