@@ -355,9 +355,6 @@ namespace SshTransport
 
 		public virtual void ReleaseResources(bool disposing) { byz = true; }
 
-		/// <summary>Reads ("name") or sets ("name=value") a configuration setting.</summary>
-		public string Config(string setting) { return GetConfigValue(new ConfigAccessor(setting)); }
-
 		protected internal virtual string GetConfigValue(ConfigAccessor config)
 		{
 			if (config.O("Timeout")) { if (config.i()) return Convert.ToString(bzd); ApplyTimeoutSetting(config.G()); return ""; }
@@ -444,7 +441,6 @@ namespace SshTransport
 		public string Name { get { return encoding.WebName; } }
 		public byte[] f(string text) { return encoding.GetBytes(text ?? ""); }
 		public byte[] j() { return new byte[0]; }
-		public string D(byte[] data) { return encoding.GetString(data); }
 	}
 
 	/// <summary>One "name=value" configuration request: O matches the name, i whether it is a read.</summary>
@@ -503,9 +499,7 @@ namespace SshTransport
 		public void P(bool value) { used = value; }
 		public bool j() { return used; }
 		public void f(bool value) { connected = value; }
-		public bool IsConnected() { return connected; }
 		public string y() { return userAgent; }
-		public void y(string value) { userAgent = value ?? ""; }
 		/// <summary>The request target of the proxy (host:port).</summary>
 		public string A() { return host + ":" + port; }
 		public object Clone() { return MemberwiseClone(); }
