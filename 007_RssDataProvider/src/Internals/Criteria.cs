@@ -222,12 +222,6 @@ namespace RssDataProvider
         /// <summary>Whether the node stays with this layer: its outcome is known, or its operation does not go to the source.</summary>
         public bool JZ(bool toSource) => OO() || !toSource;
 
-        /// <summary>The node's outcome for the operands' values (the known outcome when there is one).</summary>
-        public IValue Evaluate()
-        {
-            return outcome ?? EvaluateComparison(left, right);
-        }
-
         protected abstract IValue CompareValues(IValue left, IValue right);
 
         protected abstract IValue EvaluateComparison(IValue left, IValue right);
