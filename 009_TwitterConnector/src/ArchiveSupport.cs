@@ -69,13 +69,6 @@ namespace Twitter.Connector
         internal long l;
         internal ArchiveOffsets q = new ArchiveOffsets();
 
-        /// <summary>The stream the archive is written to.</summary>
-        internal Stream Target
-        {
-            get { return f.Target; }
-            set { f.Target = value; }
-        }
-
         /// <summary>Ends the entry being written.</summary>
         public virtual void CompleteWriting()
         {

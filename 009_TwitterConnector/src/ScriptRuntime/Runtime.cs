@@ -122,11 +122,6 @@ namespace Twitter.Connector
     {
         private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
-        public void Set(string name, object value)
-        {
-            values[name] = value;
-        }
-
         public object yv(string name)
         {
             object value;
