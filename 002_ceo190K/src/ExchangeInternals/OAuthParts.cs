@@ -6,7 +6,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Web.Script.Serialization;
 
-namespace System.Data.CData.JSONObject {
+namespace ceo190K {
 	/// <summary>
 	/// A JSON document as a tree (the OAuth utilities' JSON object): K reads it, W selects a path
 	/// ("/" the root, "/name" a member), B counts the selected node's members, S names one, Y is

@@ -6,7 +6,6 @@ using System.Security.Cryptography;
 
 using System.Data;
 using System.Data.CData.OAuthUtilities;
-using System.Data.CData.JSONObject;
 using ceo190K;
 
 namespace System.Data.CData.OAuthUtilities {
