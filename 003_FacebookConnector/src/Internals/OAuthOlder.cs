@@ -140,22 +140,8 @@ namespace FacebookConnector
 		/// <summary>A text escaped for a JSON string (DX); with quote set, also in quotes.</summary>
 		public static string DX(string value, bool quote)
 		{
-			StringBuilder text = new StringBuilder();
-			foreach (char c in value ?? "")
-			{
-				switch (c)
-				{
-					case '"': text.Append("\\\""); break;
-					case '\\': text.Append("\\\\"); break;
-					case '\n': text.Append("\\n"); break;
-					case '\r': text.Append("\\r"); break;
-					case '\t': text.Append("\\t"); break;
-					default:
-						if (c < ' ') text.Append("\\u").Append(((int)c).ToString("x4")); else text.Append(c);
-						break;
-				}
-			}
-			return quote ? "\"" + text + "\"" : text.ToString();
+			string quoted = XmlEmitter.Quote(value ?? "");
+			return quote ? quoted : quoted.Substring(1, quoted.Length - 2);
 		}
 
 		/// <summary>An integer text, or the default (i).</summary>
