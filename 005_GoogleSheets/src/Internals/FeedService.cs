@@ -198,20 +198,7 @@ namespace GoogleSheets {
 		/// <summary>Text escaped for a URL path or query.</summary>
 		public static string fi(string text) { return Uri.EscapeDataString(text ?? ""); }
 		/// <summary>Text as a quoted JSON string.</summary>
-		public static string fk(string text) {
-			StringBuilder json = new StringBuilder("\"");
-			foreach (char c in text ?? "") {
-				switch (c) {
-					case '"': json.Append("\\\""); break;
-					case '\\': json.Append("\\\\"); break;
-					case '\n': json.Append("\\n"); break;
-					case '\r': json.Append("\\r"); break;
-					case '\t': json.Append("\\t"); break;
-					default: if (c < ' ') json.Append("\\u").Append(((int)c).ToString("x4")); else json.Append(c); break;
-				}
-			}
-			return json.Append('"').ToString();
-		}
+		public static string fk(string text) { return Yz(text, true); }
 		/// <summary>An XML name as an output name (':' becomes '_').</summary>
 		public static string fl(string name) { return name == null ? null : name.Replace(':', '_'); }
 		/// <summary>The bytes of a response read as Latin-1 (one byte a character).</summary>
