@@ -17,8 +17,7 @@ namespace ceo190K {
 
 	/// <summary>
 	/// A JSON reader that takes its text in chunks (j) and reports it to its handler (V) as far as
-	/// it is complete (h); M(false) leaves out the "{" and "[" events; D is the depth, E(i) the name
-	/// at a depth, X the value mode of the handler's settings, G starts over.
+	/// it is complete (h); M(false) leaves out the "{" and "[" events; G starts over.
 	/// </summary>
 	internal class q {
 		private sealed class Frame {
@@ -31,9 +30,7 @@ namespace ceo190K {
 		private bool brackets = true;
 		private readonly StringBuilder pending = new StringBuilder();
 		private readonly List<Frame> frames = new List<Frame>();
-		private readonly List<string> names = new List<string>();
 		private bool started = false;
-		private int mode = 0;
 		/// <summary>Whether the value M gave last was a string.</summary>
 		internal bool quoted = false;
 
@@ -46,7 +43,6 @@ namespace ceo190K {
 		public void G() {
 			pending.Length = 0;
 			frames.Clear();
-			names.Clear();
 			started = false;
 		}
 
@@ -129,14 +125,10 @@ namespace ceo190K {
 		}
 
 		private void Start(string name) {
-			names.Add(name);
 			handler.s(name);
 		}
 
 		private void End(string name) {
-			if (names.Count > 0) {
-				names.RemoveAt(names.Count - 1);
-			}
 			handler.g(name);
 		}
 
