@@ -66,6 +66,9 @@ namespace GoogleSheets {
 			return ApplySetting(args);
 		}
 
+		/// <summary>Applies a setting name=value, or gives a setting's value.</summary>
+		public string Config(string setting) { return ResolveSetting(new RequestArguments(setting)); }
+
 		protected internal void Ew(string value) { url = value ?? ""; }
 		protected internal void tM(string value) { methodOverride = value ?? ""; }
 		protected internal void EX(string value) { contentType = value ?? ""; }
