@@ -355,6 +355,9 @@ namespace SshTransport
 
 		public virtual void ReleaseResources(bool disposing) { byz = true; }
 
+		/// <summary>Reads ("name") or sets ("name=value") a configuration setting.</summary>
+		public string Config(string setting) { return GetConfigValue(new ConfigAccessor(setting)); }
+
 		protected internal virtual string GetConfigValue(ConfigAccessor config)
 		{
 			if (config.O("Timeout")) { if (config.i()) return Convert.ToString(bzd); ApplyTimeoutSetting(config.G()); return ""; }
