@@ -35,17 +35,7 @@ namespace Exchange.Tests {
 		}
 
 		internal static List<Dictionary<string, object>> Rows(Connection connection, string sql) {
-			IResultSet result = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection());
-			List<Dictionary<string, object>> rows = new List<Dictionary<string, object>>();
-			ColumnInfo[] columns = result.GetMetadata();
-			while (result.Next()) {
-				Dictionary<string, object> row = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-				for (int i = 0; i < columns.Length; i++) {
-					row[columns[i].GetColumnName()] = result.GetValue(i);
-				}
-				rows.Add(row);
-			}
-			return rows;
+			return MetadataTests.Rows(connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection()));
 		}
 
 		[Fact]

@@ -11,7 +11,7 @@ namespace Exchange.Tests {
 	/// their columns, read without a request to the server.
 	/// </summary>
 	public class MetadataTests {
-		private static List<Dictionary<string, object>> Rows(IResultSet result) {
+		internal static List<Dictionary<string, object>> Rows(IResultSet result) {
 			List<Dictionary<string, object>> rows = new List<Dictionary<string, object>>();
 			ColumnInfo[] columns = result.GetMetadata();
 			while (result.Next()) {
