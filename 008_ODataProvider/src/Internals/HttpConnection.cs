@@ -80,6 +80,11 @@ namespace ODataProvider
 		public string e() { return this.cookies; }
 		public void ly(string value) { this.cookies = value; }
 
+		/// <summary>Whether the cookies the response sets are kept (read back by GetCookies); they are unless a caller says not.</summary>
+		public void ly(bool value) { this.keepCookies = value; }
+		public bool KeepsCookies() { return this.keepCookies; }
+		private bool keepCookies = true;
+
 		/// <summary>The other headers (name to value).</summary>
 		public NameValueStore MQ() { return this.headers; }
 		public void W(string name, string value) { this.headers.s(name, value); }

@@ -2420,7 +2420,7 @@ namespace ODataProvider {
           secondaryListener.g(name, value, expires, domain, path, secure);
         }
       }
-      StoreCookie(name, value, expires, domain, path, secure);
+      if (request == null || request.KeepsCookies()) StoreCookie(name, value, expires, domain, path, secure);
     }
 
     void HandleResponseStatus(string version, int code, string text) {
