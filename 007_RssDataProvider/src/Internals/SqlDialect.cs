@@ -34,19 +34,12 @@ namespace RssDataProvider
         public bool j(int bits) { return (Q & bits) == bits; }
     }
 
-    /// <summary>How values of a data type are read (M gives the adapter of a type code).</summary>
+    /// <summary>The adapter of a data type (M gives the adapter of a type code).</summary>
     internal class ITypeAdapter
     {
         public readonly int DataType;
         protected ITypeAdapter(int dataType) { DataType = dataType; }
         public static ITypeAdapter M(int dataType) { return new ITypeAdapter(dataType); }
-
-        /// <summary>A value read, in the type's .NET form (text as text, others as they come).</summary>
-        public virtual object Read(object value)
-        {
-            if (value == null || value is DBNull) return null;
-            return DataType == ColumnInfo.DATA_TYPE_VARCHAR ? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture) : value;
-        }
     }
 
     /// <summary>How a dialect describes its columns: whether names are quoted and whether types are written with their sizes.</summary>
