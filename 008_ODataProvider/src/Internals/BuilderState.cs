@@ -10,8 +10,21 @@ namespace ODataProvider
 	/// </summary>
 	internal class BuilderState
 	{
-		private readonly List<string> names = new List<string>();
-		private readonly Dictionary<string, List<string>> values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+		private readonly List<string> names;
+		private readonly Dictionary<string, List<string>> values;
+
+		public BuilderState()
+		{
+			this.names = new List<string>();
+			this.values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+		}
+
+		/// <summary>An item over the same names and values as the other (what one sets, the other reads).</summary>
+		protected BuilderState(BuilderState shared)
+		{
+			this.names = shared.names;
+			this.values = shared.values;
+		}
 		private NameValueStore columnIndexes = new NameValueStore();
 		private EventQueue entries = new EventQueue();
 		private bool readOnly;
@@ -137,5 +150,43 @@ namespace ODataProvider
 
 		/// <summary>The read-only flag.</summary>
 		public bool Dx() { return this.readOnly; }
+
+		// The readable names the script runtime's operations (jSt.cs, BusItemCaller) call.
+
+		/// <summary>Sets the value under the name; a name ending in # adds it as the next value under the name.</summary>
+		public void SetValue(string name, string value)
+		{
+			if (name.EndsWith("#")) this.AH(name.Substring(0, name.Length - 1), value);
+			else this.AI(name, value);
+		}
+
+		public void SetValueAt(string name, string value, int index) { this.UH(name, value, index); }
+
+		public string GetValueAt(string name, int index) { return this.AC(name, index); }
+
+		/// <summary>How many values stand under the name.</summary>
+		public int GetIndex(string name) { return this.DM(name); }
+
+		/// <summary>Removes the name and its values; "*" removes all.</summary>
+		public void Remove(string name) { this.Dy(name); }
+
+		/// <summary>The item's values as a PropertyBag (the same values: what one sets, the other reads).</summary>
+		public PropertyBag GetResult()
+		{
+			ArgumentWrapper wrapper = this as ArgumentWrapper;
+			return wrapper != null ? wrapper.O() : new PropertyBag(this);
+		}
+
+		/// <summary>Sets the entries of the result.</summary>
+		public void Dz(ObjectList2 list)
+		{
+			EventQueue entries = new EventQueue();
+			entries.AddRange(list);
+			this.Dz(entries);
+		}
+
+		public void SetColumnMap(NameValueStore indexes) { this.Dp(indexes); }
+
+		public void SetRow(EventQueue list) { this.Dz(list); }
 	}
 }

@@ -171,6 +171,16 @@ namespace ODataProvider
 		public string e(int item) { return Item(item).GetName(); }
 		/// <summary>Sets the value of the selected field of the item.</summary>
 		public void i(int item, string value) { Item(item).SetValue(value); }
+		/// <summary>The value of the selected field of the item.</summary>
+		public string N(int item) { return Item(item).GetValue(); }
+		/// <summary>The CAML query the listing sends.</summary>
+		public void Ph(string query) { this.setFilter(query); }
+		/// <summary>Lists the items of the list (GetListItems); each reaches the owner.</summary>
+		public void G() { this.listItems(); }
+		/// <summary>The versions of a field of the item (GetVersionCollection); each reaches the owner.</summary>
+		public void O(string listId, string itemId, string field) { Run(() => this.client.GetVersionCollection(listId, itemId, field)); }
+		/// <summary>The value at an XPath of the response (an attribute after '@'), read while an item is reported.</summary>
+		public string PJ(string xpath) { return this.client.ExtractSoapValue(xpath); }
 
 		/// <summary>The value of the field of the item the last request gave back (ows_ names), "" when it has none.</summary>
 		public string G(int item, string field) { return this.client.FindMatchingValue(item, field); }
@@ -409,6 +419,40 @@ namespace ODataProvider
 			Run(() => this.client.SetMethodNamespace(list));
 		}
 
+		// The field rows of the list (GetList reads them; UpdateList sends those marked new,
+		// update or delete). A row keeps what GetList gives: name, display name, type, required,
+		// read-only, hidden, primary key, from-base-type, maximum length, filterable, default; the
+		// UpdateList field XML carries name, type, read-only, primary key, display name,
+		// from-base-type and hidden (not the default, maximum length or required).
+		private QueryOptions Field(int row) { return (QueryOptions)this.client.GetCurrentNodeName()[row]; }
+
+		/// <summary>Reads the columns of the list (GetList); each reaches the owner.</summary>
+		public void Gx(string list) { Run(() => this.client.SetMethodName(list)); }
+		/// <summary>Sends the field rows' changes to the list (UpdateList).</summary>
+		public void Gs(string list) { Run(() => this.client.SetMethodNamespace(list)); }
+		/// <summary>Adds an empty field row.</summary>
+		public void Y() { this.client.GetCurrentNodeName().Add(new QueryOptions()); }
+		/// <summary>The number of field rows.</summary>
+		public int V() { return this.client.GetCurrentNodeName().Count; }
+		/// <summary>Removes the field row.</summary>
+		public void b(int row) { this.client.GetCurrentNodeName().RemoveAt(row); }
+		/// <summary>What UpdateList does with the row: 0 new, 1 delete, 2 update.</summary>
+		public void nE(int row, int method) { Field(row).SetPageSize(method); }
+		public void h(int row, string name) { Field(row).SetLabel(name); }
+		public void V(int row, string displayName) { Field(row).SetKey(displayName); }
+		public void Y(int row, string defaultValue) { Field(row).SetOwner(defaultValue); }
+		public void a(int row, string type) { Field(row).SetTitle(type); }
+		public void q(int row, int maxLength) { Field(row).SetSortOrder(maxLength); }
+		public void u(int row, bool primaryKey) { Field(row).SetIsActive(primaryKey); }
+		public void W(int row, bool readOnly) { Field(row).SetIsLocked(readOnly); }
+		public void G(int row, bool required) { Field(row).SetIsVisible(required); }
+		public bool l(int row) { return Field(row).IsReadOnly(); }
+		public bool V(int row) { return Field(row).IsActive(); }
+		public bool s(int row) { return Field(row).IsLocked(); }
+		public bool e(int row) { return Field(row).AllowEdits(); }
+		public int c(int row) { return Field(row).SortOrder(); }
+		public string a(int row) { return Field(row).Description(); }
+
 		public void Gy(string url) { SetUrl(url); }
 		public void GQ(int seconds) { SetTimeout(seconds); }
 		public void Gt(string user) { SetUser(user); }
@@ -465,6 +509,9 @@ namespace ODataProvider
 		public void s() { Run(() => this.client.GetFaultString()); }
 		/// <summary>Updates the view (UpdateView).</summary>
 		public void d() { Run(() => this.client.GetFaultDetailCode()); }
+
+		/// <summary>Deletes the view (DeleteView: the list and the view id).</summary>
+		public void DeleteView() { Run(() => this.client.ReadResponse()); }
 
 		public void BJ(string url) { SetUrl(url); }
 		public void Bv(int seconds) { SetTimeout(seconds); }

@@ -16,6 +16,23 @@ namespace ODataProvider
 
 		/// <summary>The key at the position.</summary>
 		public object DS() { return this.keys.Current; }
+
+		private bool peeked, hasMore;
+
+		/// <summary>Whether a key follows (without moving on).</summary>
+		public bool hasNext()
+		{
+			if (!this.peeked) { this.hasMore = this.keys.MoveNext(); this.peeked = true; }
+			return this.hasMore;
+		}
+
+		/// <summary>Moves to the next key and gives it.</summary>
+		public object next()
+		{
+			if (!this.peeked) this.keys.MoveNext();
+			this.peeked = false;
+			return this.keys.Current;
+		}
 	}
 
 	/// <summary>Steps through the entries of a list (the current entry also as get_Current()).</summary>
@@ -53,6 +70,14 @@ namespace ODataProvider
 
 		// The names the readable operations (GetRoleAssignmentMemberActivity) call.
 		public int size() { return this.Count; }
+		public int Size() { return this.Count; }
+		public object ItemAt(int index) { return this[index]; }
+		public object ValueAt(int index) { return this[index]; }
+		public void SetAt(int index, object value) { this[index] = value; }
+		public void Resize(int count) { this.vQ(count); }
+
+		/// <summary>Removes the entry at the index.</summary>
+		public void vf(int index) { this.RemoveAt(index); }
 		public object get(int index) { return this[index]; }
 		/// <summary>Inserts the value at the index (the ones from there on move up).</summary>
 		public void l(object value, int index) { this.Insert(index, value); }

@@ -11,7 +11,7 @@ namespace ODataProvider
 	/// authscheme, timeout, charset, logfile, verbosity, proxy_*, firewall_*, ssl*, connectionpoolkey ...),
 	/// with the headers, content type and authorization the callers add.
 	/// </summary>
-	internal class HttpRequest
+	internal partial class HttpRequest
 	{
 		private readonly BuilderState item;
 		private string url;
@@ -984,7 +984,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>Comparisons of names.</summary>
-	internal static class ByteEncoding
+	internal static partial class ByteEncoding
 	{
 		/// <summary>Whether the two names are the same.</summary>
 		public static bool Qt(string first, string second) { return string.Equals(first, second); }

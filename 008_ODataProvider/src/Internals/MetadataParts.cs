@@ -145,9 +145,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>Positions or extra values by name (case ignored).</summary>
-	internal sealed class ColumnIndexMap : Dictionary<string, object>
+	internal sealed class ColumnIndexMap : NameValueStore
 	{
-		public ColumnIndexMap() : base(StringComparer.OrdinalIgnoreCase) { }
+		public ColumnIndexMap() { }
 
 		public void s(string name, object value) { this[name] = value; }
 
@@ -172,8 +172,11 @@ namespace ODataProvider
 		}
 	}
 
-	/// <summary>A row of a result by its source name and where its values stand.</summary>
-	internal sealed class ResultRow
+	/// <summary>
+	/// A row of a result: an item (its values by name) with its source name and, for a row read by
+	/// position, where its values stand.
+	/// </summary>
+	internal sealed class ResultRow : PropertyBag
 	{
 		public readonly string Source;
 		public readonly RowSourceOptions Options;
@@ -183,53 +186,138 @@ namespace ODataProvider
 			Source = source;
 			Options = options;
 		}
+
+		/// <summary>A row over the item's values.</summary>
+		internal ResultRow(BuilderState item) : base(item) { }
+
+		/// <summary>How many values stand under the name.</summary>
+		public int F(string name) { return Item.DM(name); }
+
+		/// <summary>The names that begin with the prefix ("" all).</summary>
+		public ObjectList2 Z(string prefix)
+		{
+			ObjectList2 names = new ObjectList2();
+			names.AddRange(GetNames(prefix));
+			return names;
+		}
+
+		/// <summary>The row's values, as an item.</summary>
+		public BuilderState V() { return Item; }
+
+		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
+		public void rH(BuilderState values) { Item.DR(values); }
 	}
 
-	/// <summary>The item of a result row: each column's value under its name.</summary>
-	internal sealed class IRowBuilder : BuilderState
+	/// <summary>The item of a result row: each column's value under its name (the row's own values too).</summary>
+	internal sealed class IRowBuilder : ArgumentWrapper
 	{
-		public IRowBuilder(ResultRow row, bool readOnly)
+		public IRowBuilder(ResultRow row, bool readOnly) : base(row)
 		{
 			RowSourceOptions options = row.Options;
-			foreach (KeyValuePair<string, object> column in options.Index)
+			if (options != null)
 			{
-				int index = Convert.ToInt32(column.Value, CultureInfo.InvariantCulture);
-				object value = index < options.Values.Count ? options.Values[index] : null;
-				AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
+				foreach (KeyValuePair<string, object> column in options.Index)
+				{
+					int index = Convert.ToInt32(column.Value, CultureInfo.InvariantCulture);
+					object value = index < options.Values.Count ? options.Values[index] : null;
+					AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
+				}
 			}
 			DB(readOnly);
 		}
+
+		/// <summary>The row.</summary>
+		public new ResultRow O() { return (ResultRow)base.O(); }
 	}
 
-	/// <summary>The values of an operation's item by name.</summary>
+	/// <summary>
+	/// The values of an operation's item by name (several under a name by index): the item the
+	/// runtime hands between operations; its values are those of its BuilderState view (Item).
+	/// </summary>
 	internal class PropertyBag : NameValueStore
 	{
+		internal readonly BuilderState Item;
+
 		public PropertyBag()
 		{
+			this.Item = new BuilderState();
+		}
+
+		/// <summary>A bag over the item's values.</summary>
+		internal PropertyBag(BuilderState item)
+		{
+			this.Item = item;
 		}
 
 		/// <summary>An item with a name and its flags (the authentication item of a request).</summary>
-		public PropertyBag(string name, bool first, bool second)
+		public PropertyBag(string name, bool first, bool second) : this()
 		{
 			this["name"] = name;
+			this.Item.AI("name", name);
+		}
+
+		/// <summary>The (first) value under the name, or null.</summary>
+		public string m(string name) { return this.Item.Dk(name); }
+
+		public string Get(string name) { return this.Item.Dk(name); }
+
+		/// <summary>Sets the value under the name.</summary>
+		public void AU(string name, string value) { this.Item.AI(name, value); }
+
+		/// <summary>The values, as an item.</summary>
+		public BuilderState GetProperties() { return this.Item; }
+
+		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
+		public void CopyFrom(BuilderState values) { this.Item.DR(values); }
+
+		/// <summary>The names that begin with the prefix ("" all), in the order first set.</summary>
+		public EventQueue GetNames(string prefix)
+		{
+			EventQueue names = new EventQueue();
+			foreach (string name in this.Item.Dw()) if (name.StartsWith(prefix ?? "", StringComparison.OrdinalIgnoreCase)) names.Add(name);
+			return names;
+		}
+
+		/// <summary>
+		/// A copy of the item for the output; with stripPrefixes each name loses its namespace prefix
+		/// ("sps:title" is "title"), the first value under a name winning.
+		/// </summary>
+		public static PropertyBag Normalize(PropertyBag item, bool stripPrefixes)
+		{
+			PropertyBag copy = new PropertyBag();
+			foreach (string name in item.Item.Dw())
+			{
+				string target = stripPrefixes && name.IndexOf(':') >= 0 ? name.Substring(name.IndexOf(':') + 1) : name;
+				if (copy.Item.DM(target) > 0) continue;
+				foreach (string value in item.Item.Do(name)) copy.Item.AH(target, value);
+			}
+			return copy;
 		}
 	}
 
-	/// <summary>The item an operation works on over its values (O); s marks it as a row of a result.</summary>
+	/// <summary>
+	/// The item an operation works on: a view of a PropertyBag's values (GetItem/O gives the bag);
+	/// s/SetOutput mark it as an item the operation writes its results to.
+	/// </summary>
 	internal class ArgumentWrapper : BuilderState
 	{
 		private readonly PropertyBag bag;
 		private bool resultRow;
 
-		public ArgumentWrapper(PropertyBag bag)
+		public ArgumentWrapper(PropertyBag bag) : base(bag.Item)
 		{
 			this.bag = bag;
-			foreach (KeyValuePair<string, object> value in bag) AI(value.Key, value.Value == null ? null : value.Value.ToString());
 		}
 
 		public PropertyBag O() { return bag; }
 
+		public PropertyBag GetItem() { return bag; }
+
 		public void s(bool value) { resultRow = value; }
+
+		public void SetOutput(bool value) { resultRow = value; }
+
+		public bool IsOutput() { return resultRow; }
 
 		public void SetBuffered(bool value) { DB(value); }
 	}
@@ -341,6 +429,9 @@ namespace ODataProvider
 	/// <summary>The values a query's WHERE gives a column of a metadata table.</summary>
 	internal static class ColumnInfoProvider
 	{
+		/// <summary>The columns of the table on the connection.</summary>
+		public static ColumnInfo[] n(SharePointConnection2 connection, string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
+
 		/// <summary>The values a column is compared with by = or IN (joined by AND), or none.</summary>
 		public static SqlExpression[] e(SqlExpression criteria, string column)
 		{

@@ -44,7 +44,7 @@ namespace ODataProvider
 namespace ODataProvider
 {
 	/// <summary>A file or folder path: whether it stands, its length, its full path; creating and deleting it.</summary>
-	internal sealed class PathInfo
+	internal sealed partial class PathInfo
 	{
 		private readonly string path;
 

@@ -246,7 +246,13 @@ namespace ODataProvider
 		}
 	}
 
-	/// <summary>The input of an operation: its values by name.</summary>
+	/// <summary>
+	/// The arguments of an operation: its inputs (variables) by name, the item it fills and pushes
+	/// as rows of its result, the values it shares with the operations it calls (connection,
+	/// query ...), and the calls of other operations. This class keeps them itself; the script
+	/// runtime's BusItemCaller keeps them in its ExecutionContext (and overrides the readable
+	/// members, which the short names stand for).
+	/// </summary>
 	internal class CommandArguments
 	{
 		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -276,17 +282,13 @@ namespace ODataProvider
 		public CommandArguments(BuilderState input) { this.input = input; }
 
 		/// <summary>The (first) input under the name, or null.</summary>
-		public string DL(string name)
-		{
-			string value = this.input.Dk(name);
-			return value ?? this.GetString(name);
-		}
+		public string DL(string name) { return this.GetVariable(name); }
 
 		/// <summary>How many inputs stand under the name.</summary>
-		public int DE(string name) { return this.input.DM(name); }
+		public int DE(string name) { return this.GetVariableIndex(name); }
 
 		/// <summary>The input under the name at the index, or null.</summary>
-		public string LQ(string name, int index) { return this.input.AC(name, index); }
+		public string LQ(string name, int index) { return this.GetVariableAt(name, index); }
 
 		// The names the list item listing (ListItemsActivity) calls these by.
 		public string get(string name) { return this.DL(name); }
@@ -296,18 +298,18 @@ namespace ODataProvider
 		public void cloneandexpire() { this.Qy(); }
 
 		/// <summary>The input object under the name (the connection an operation runs on ...), or null.</summary>
-		public object DD(string name) { return this.GetObject(name); }
+		public object DD(string name) { return this.GetContextProperty(name); }
 
 		/// <summary>The service of that name the operations are handed (file.service: file names from paths), or the object set under it.</summary>
 		public object DQ(string name)
 		{
-			object service = this.GetObject(name);
+			object service = this.GetContextProperty(name);
 			if (service == null && string.Equals(name, "file.service", StringComparison.OrdinalIgnoreCase)) service = new FileService();
 			return service;
 		}
 
 		/// <summary>Sets an output value of the item the operation fills.</summary>
-		public void LD(string name, string value) { this.output.AI(name, value); }
+		public void LD(string name, string value) { this.SetProperty(name, value); }
 
 		/// <summary>Pushes the output item as a row of the result with its message (the operations set its values first).</summary>
 		public void Lv(string text, object details)
@@ -323,19 +325,105 @@ namespace ODataProvider
 		public ValueList<BuilderState> GetRows() { return this.rows; }
 
 		/// <summary>The item of the inputs.</summary>
-		public BuilderState Qt() { return this.input; }
+		public BuilderState Qt() { return this.GetVariables(); }
 
 		/// <summary>A new item.</summary>
-		public BuilderState Qo() { return new BuilderState(); }
+		public BuilderState Qo() { return this.CreateItem(); }
 
 		/// <summary>The output item the operation fills.</summary>
-		public BuilderState Qk() { return this.output; }
+		public BuilderState Qk() { return this.GetWorkItem(); }
 
 		/// <summary>Pushes the output item as a row of the result; the next output item starts empty.</summary>
-		public void Qy()
+		public void Qy() { this.PushResult(); }
+
+		public virtual string GetVariable(string name)
+		{
+			string value = this.input.Dk(name);
+			return value ?? this.GetString(name);
+		}
+
+		public virtual string GetVariableAt(string name, int index) { return this.input.AC(name, index); }
+
+		/// <summary>How many inputs stand under the name.</summary>
+		public virtual int GetVariableIndex(string name) { return this.input.DM(name); }
+
+		public virtual BuilderState GetVariables() { return this.input; }
+
+		public virtual BuilderState GetWorkItem() { return this.output; }
+
+		public virtual void SetProperty(string name, string value) { this.output.AI(name, value); }
+
+		public virtual void PushResult()
 		{
 			this.rows.Add(this.output);
 			this.output = new BuilderState();
+		}
+
+		/// <summary>Pushes the output item with its feed title and description.</summary>
+		public virtual void PushFeed(string title, string description)
+		{
+			this.output.AI("rss:title", title);
+			this.output.AI("rss:description", description);
+			this.PushResult();
+		}
+
+		/// <summary>A new item an operation may write to.</summary>
+		public virtual BuilderState CreateItem()
+		{
+			ArgumentWrapper item = new ArgumentWrapper(new PropertyBag());
+			item.SetOutput(true);
+			return item;
+		}
+
+		public virtual object GetContextProperty(string name) { return this.GetObject(name); }
+
+		public virtual void SetContextValue(string name, object value) { this.Set(name, value); }
+
+		/// <summary>Runs the operation on these inputs; its pushed items are rows of this result.</summary>
+		public virtual void InvokeOperation(ConnectionCommandBase command) { this.Runtime().InvokeOperation(command); }
+
+		/// <summary>Runs the operation on the input; its pushed items are rows of this result.</summary>
+		public virtual void CallWithInput(ConnectionCommandBase command, BuilderState input) { this.Runtime().CallWithInput(command, this.Bag(input)); }
+
+		/// <summary>Runs the operation on the input; its pushed items go to the callback.</summary>
+		public virtual void CallWithCallback(ConnectionCommandBase command, BuilderState input, ScriptSource callback) { this.Runtime().CallWithCallback(command, this.Bag(input), callback); }
+
+		/// <summary>Runs the event script of that name: refused, as there is no script runtime to run script text.</summary>
+		public void Q(string eventName, BuilderState data, ScriptSource source, BuilderState parameters, BuilderState metadata)
+		{
+			throw new ClientException("The event script " + eventName + " cannot be run: there is no script runtime.");
+		}
+
+		/// <summary>These arguments as a runtime context: their inputs and values; the items pushed in it are rows of this result.</summary>
+		private BusItemCaller Runtime()
+		{
+			PropertyBag variables = new PropertyBag();
+			variables.Item.DR(this.input);
+			ExecutionContext context = new ExecutionContext(variables, new RowWriter(this));
+			foreach (KeyValuePair<string, object> value in this.values) context.SetValue(value.Key, value.Value);
+			return new BusItemCaller(context);
+		}
+
+		private BuilderState Bag(BuilderState item)
+		{
+			if (item == null || item is ArgumentWrapper) return item;
+			PropertyBag bag = new PropertyBag();
+			bag.Item.DR(item);
+			return new ArgumentWrapper(bag);
+		}
+
+		private sealed class RowWriter : IResponseHandler
+		{
+			private readonly CommandArguments owner;
+
+			public RowWriter(CommandArguments owner) { this.owner = owner; }
+
+			public void WriteItem(ExecutionContext context, PropertyBag item)
+			{
+				BuilderState row = new BuilderState();
+				row.DR(item.Item);
+				this.owner.rows.Add(row);
+			}
 		}
 	}
 

@@ -54,7 +54,7 @@ namespace ODataProvider
             context.Call(operation, null, null, null, null);
         }
 
-        public void InvokeOperation(ConnectionCommandBase command)
+        public override void InvokeOperation(ConnectionCommandBase command)
         {
             if (command == null)
             {
@@ -68,7 +68,7 @@ namespace ODataProvider
             StartAsyncCore(operation, null, null, null, null);
         }
 
-        public void CallWithInput(ConnectionCommandBase command, BuilderState input)
+        public override void CallWithInput(ConnectionCommandBase command, BuilderState input)
         {
             CallSyncCore(null, command, input);
         }
@@ -117,7 +117,7 @@ namespace ODataProvider
             CallWithCallbackCore(operation, null, input, callback);
         }
 
-        public void CallWithCallback(ConnectionCommandBase command, BuilderState input, ScriptSource callback)
+        public override void CallWithCallback(ConnectionCommandBase command, BuilderState input, ScriptSource callback)
         {
             CallWithCallbackCore(null, command, input, callback);
         }
@@ -333,7 +333,7 @@ namespace ODataProvider
             workItem.Remove(name);
         }
 
-        public BuilderState CreateItem()
+        public override BuilderState CreateItem()
         {
             PropertyBag bag = new PropertyBag();
             ArgumentWrapper wrapper = new ArgumentWrapper(bag);
@@ -362,25 +362,25 @@ namespace ODataProvider
             return items;
         }
 
-        public string GetVariable(string name)
+        public override string GetVariable(string name)
         {
             string value = variables.GetValue(name);
             return value;
         }
 
-        public string GetVariableAt(string name, int index)
+        public override string GetVariableAt(string name, int index)
         {
             string value = variables.GetValueAt(name, index);
             return value;
         }
 
-        public int GetVariableIndex(string name)
+        public override int GetVariableIndex(string name)
         {
             int index = variables.GetIndex(name);
             return index;
         }
 
-        public BuilderState GetVariables()
+        public override BuilderState GetVariables()
         {
             BuilderState result = variables;
             return result;
@@ -392,7 +392,7 @@ namespace ODataProvider
             return result;
         }
 
-        public BuilderState GetWorkItem()
+        public override BuilderState GetWorkItem()
         {
             BuilderState result = workItem;
             return result;
@@ -412,7 +412,7 @@ namespace ODataProvider
             return result;
         }
 
-        public void PushResult()
+        public override void PushResult()
         {
             if (responseHandler == null)
             {
@@ -434,14 +434,14 @@ namespace ODataProvider
             }
         }
 
-        public void PushFeed(string title, string description)
+        public override void PushFeed(string title, string description)
         {
             workItem.SetValue("rss:title", title);
             workItem.SetValue("rss:description", description);
             PushResult();
         }
 
-        public void SetProperty(string name, string value)
+        public override void SetProperty(string name, string value)
         {
             workItem.SetValue(name, value);
         }
@@ -457,13 +457,13 @@ namespace ODataProvider
             return value;
         }
 
-        public object GetContextProperty(string name)
+        public override object GetContextProperty(string name)
         {
             object value = context.GetProperty(name);
             return value;
         }
 
-        public void SetContextValue(string name, object value)
+        public override void SetContextValue(string name, object value)
         {
             context.SetValue(name, value);
         }

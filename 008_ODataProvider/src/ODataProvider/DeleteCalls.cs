@@ -84,6 +84,20 @@ namespace ODataProvider
 		public void WriteTail(string text) { }
 	}
 
+	/// <summary>Deletes a view of a list (inputs list and viewid).</summary>
+	internal class DeleteViewActivity : DeleteCallBase
+	{
+		protected override void Delete(CommandArguments args)
+		{
+			IOptionWriterBy client = new IOptionWriterBy(this);
+			SharePointConnectionBuilder.WriteOptionsBy(args, client);
+			client.Bg(Required(args, "list"));
+			client.Bf(Required(args, "viewid"));
+			client.DeleteView();
+			SharePointConnectionBuilder.LogDiagnosticsBy(args, client);
+		}
+	}
+
 	/// <summary>Deletes a list (input list).</summary>
 	internal class DeleteListCall : DeleteCallBase
 	{

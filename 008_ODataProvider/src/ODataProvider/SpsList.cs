@@ -1,6 +1,12 @@
 using System;
 using System.Data.SqlTypes;
 using EvdeFen.Sql;
+using IOperation = ODataProvider.ConnectionCommandBase;
+using IResultHandler = ODataProvider.ScriptSource;
+using RequestContext = ODataProvider.CommandArguments;
+using ExceptionMessages = ODataProvider.ErrorFormatter;
+using ConnectorException = ODataProvider.CompileException;
+using MessageFormatter = ODataProvider.Localizer;
 namespace ODataProvider
 {
 	/// <summary>
@@ -546,7 +552,7 @@ namespace ODataProvider
 				/// Get Column Names.
 				String columnList = this.StateStore.a(this.Query.GetStatement()).ToLower();
 				///Get all of the columns from the query.
-				ItemList2<string> queryColumns = StringHelper.Wf(StringHelper.G(columnList,","));
+				ItemCollection<string> queryColumns = StringHelper.Wf(StringHelper.G(columnList,","));
 				try
 				{
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
@@ -1024,7 +1030,7 @@ namespace ODataProvider
             {
                 Items.Add(c);
             }
-            public ItemList2<BuilderState> Items = new ItemList2<BuilderState>();
+            public ItemCollection<BuilderState> Items = new ItemCollection<BuilderState>();
         }
         private sealed class RoleMemberReader : IResultHandler
         {
