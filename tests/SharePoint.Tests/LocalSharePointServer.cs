@@ -99,6 +99,7 @@ namespace SharePoint.Tests
             string result;
             int status = 200;
             if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetUserCollectionFrom")) result = Users(method, Between(body, "<groupName>", "</groupName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method == "AddUserCollectionToGroup") result = AddUsers(Between(body, "<groupName>", "</groupName>"), Between(body, "<usersInfoXml>", "</usersInfoXml>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetGroupCollectionFrom")) result = GroupCollection(method, Between(body, "<userLoginName>", "</userLoginName>"));
             else if (request.Path.EndsWith("/_vti_bin/permissions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetPermissionCollection") result = PermissionCollection(Between(body, "<objectName>", "</objectName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
@@ -157,6 +158,21 @@ namespace SharePoint.Tests
                 xml.Append(" />");
             }
             return xml.Append("</Users></" + method + ">").ToString();
+        }
+
+        /// <summary>Adds the users of the XML (User elements: Name, LoginName, Email, Notes) to the group (AddUserCollectionToGroup).</summary>
+        private string AddUsers(string groupName, string usersXml, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> users;
+            if (!Groups.TryGetValue(groupName, out users)) { status = 500; return Fault("Group cannot be found."); }
+            foreach (System.Text.RegularExpressions.Match user in System.Text.RegularExpressions.Regex.Matches(WebUtility.HtmlDecode(usersXml), "<User\\s([^>]*)/>"))
+            {
+                Dictionary<string, string> added = new Dictionary<string, string>();
+                foreach (System.Text.RegularExpressions.Match attribute in System.Text.RegularExpressions.Regex.Matches(user.Groups[1].Value, "(\\w+)='([^']*)'")) added[attribute.Groups[1].Value] = WebUtility.HtmlDecode(attribute.Groups[2].Value);
+                users.Add(added);
+            }
+            return "";
         }
 
         /// <summary>The groups of the site (GetGroupCollectionFromSite) or those the user is in (GetGroupCollectionFromUser), each with its place as ID.</summary>

@@ -236,6 +236,33 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AnExecOfAProcedureRunsTheOperationItsScriptNames()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Groups["Members"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "Ann" }, { "LoginName", "i:0#.w|corp\\ann" } } };
+                using (SharePointDataReader reader = Run(connection, "EXEC AddUserToGroup @LoginName = 'i:0#.w|corp\\dan', @Group = 'Members'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal(true, reader["Result"]);
+                    Assert.False(reader.Read());
+                }
+                LocalSharePointServer.Request request = server.Requests.Last();
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/directory/AddUserCollectionToGroup", request.SoapAction.Trim('"'));
+                Assert.Contains("<groupName>Members</groupName>", request.Body);
+                using (SharePointDataReader reader = Run(connection, "SELECT LoginName FROM Users WHERE [Group] = 'Members' ORDER BY LoginName DESC"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("i:0#.w|corp\\dan", reader["LoginName"]);
+                }
+                Assert.Contains("Group cannot be found", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC AddUserToGroup @LoginName = 'x', @Group = 'Nobody'")).Message);
+                Assert.Contains("no script runtime", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CreateSchema Table = 'Tasks'")).Message);
+            }
+        }
+
+        [Fact]
         public void TheUsersViewListsTheUsersOfTheGroupItsWhereGives()
         {
             using (LocalSharePointServer server = TasksServer())

@@ -50,7 +50,14 @@ namespace ODataProvider
 			List<TableInfo> tables = new List<TableInfo>();
 			foreach (string[] list in ReadLists())
 			{
-				if (table == null || StringHelper.sN(table, list[1])) tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), list[1], "TABLE", null, list[2], false, null));
+				if (table != null && !StringHelper.sN(table, list[1])) continue;
+				// As the table listing (ListTablesProvider) describes a list to the operations: its
+				// internal name, template and default view.
+				System.Collections.Hashtable extra = new System.Collections.Hashtable();
+				extra["internaltablename"] = list[1];
+				extra["basetemplate"] = SharePointConnectionBuilder.GetListTemplateName(list[3]) ?? "";
+				extra["defaultviewurl"] = list[4];
+				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), list[1], "TABLE", null, list[2], false, extra));
 			}
 			return tables.ToArray();
 		}
@@ -72,6 +79,10 @@ namespace ODataProvider
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
 		{
 			SqlParser parsed = query.GetQuery();
+			if (parsed != null && parsed.GetExec() != null)
+			{
+				return ExecuteProcedure(parsed, parameters);
+			}
 			if (parsed != null && (parsed.GetInsert() != null || parsed.GetUpdate() != null || parsed.GetDelete() != null) && parsed.GetStatement().GetTable() != null)
 			{
 				return new ResultSetOperation(Write(parsed, parameters));
@@ -182,6 +193,59 @@ namespace ODataProvider
 				new UpdateListItem().Execute(new CommandArguments(input));
 			}
 			return rows.Count;
+		}
+
+		/// <summary>
+		/// EXEC of a procedure of the SOAP schema: its script names the operation it runs through
+		/// the operation map (OperationExecutor, sharepointadoExecuteOperation) by its operationname;
+		/// that operation runs in the script runtime's context with the EXEC's arguments as its
+		/// inputs and this connection, statement and parameters as its context values. The items
+		/// it pushes are the rows, under the procedure's outputs (without the operations' sps:
+		/// prefix). A procedure whose script does anything else is refused: script text is not
+		/// interpreted here.
+		/// </summary>
+		private IResultSet ExecuteProcedure(SqlParser parsed, QueryParameterCollection parameters)
+		{
+			string name = ColumnInfoFactory.W(parsed.GetExec().GetTable().GetName());
+			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(name.ToUpperInvariant() + ".MIROREL");
+			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			Match operation = Regex.Match(script, "attr=\"(?:globalin\\.|_input\\.)?operationname\"\\s+value=\"(\\w+)\"");
+			if (!operation.Success || script.IndexOf("op=\"sharepointadoExecuteOperation\"", StringComparison.Ordinal) < 0)
+			{
+				throw ErrorFactory2.e("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
+			}
+			PropertyBag inputs = new PropertyBag();
+			foreach (QueryParameter parameter in parameters)
+			{
+				object value = parameter.GetOriginalValue();
+				inputs.AU(parameter.GetName().TrimStart('@'), value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			}
+			inputs.AU("operationname", operation.Groups[1].Value);
+			ProcedureRows rows = new ProcedureRows();
+			ExecutionContext context = new ExecutionContext(inputs, rows);
+			context.SetValue("connection", connection);
+			context.SetValue("query", parsed);
+			context.SetValue("parameters", parameters);
+			ExecutionContext.Run(new OperationExecutor(), new BusItemCaller(context));
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (Match output in Regex.Matches(script, "<output\\s+name=\"([^\"]+)\"(?:\\s+xs:type=\"([^\"]+)\")?[^>]*?desc=\"([^\"]*)\""))
+			{
+				columns.Add(ColumnInfoFactory.o("", "SOAP", name, output.Groups[1].Value, "2000", columns.Count, output.Groups[2].Success ? output.Groups[2].Value : "string", false, true, "", output.Groups[3].Value, "", "", false, null, false));
+			}
+			return new RowsResultSet(columns.ToArray(), rows.Rows.ToArray());
+		}
+
+		/// <summary>The items a procedure's operation pushes, each a row (names without their namespace prefix).</summary>
+		private sealed class ProcedureRows : IResponseHandler
+		{
+			public readonly List<BuilderState> Rows = new List<BuilderState>();
+
+			public void WriteItem(ExecutionContext context, PropertyBag item)
+			{
+				BuilderState row = new BuilderState();
+				row.DR(PropertyBag.Normalize(item, true).GetProperties());
+				Rows.Add(row);
+			}
 		}
 
 		private static ColumnInfo Column(ColumnInfo[] columns, string name)
