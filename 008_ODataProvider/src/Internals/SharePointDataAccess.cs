@@ -135,11 +135,11 @@ namespace ODataProvider
 		}
 
 		/// <summary>
-		/// INSERT, UPDATE and DELETE on a list run the list item operations (AddListItemActivity,
-		/// UpdateListItem, DeleteItemCall) with the connection's settings as their inputs, the list
-		/// and its columns under their internal names and each value with its column's type as its
-		/// format. UPDATE and DELETE change the items the WHERE selects, one request an item by its ID.
-		/// Gives the number of items changed.
+		/// INSERT, UPDATE and DELETE on a list run the list item operations of the procedure map
+		/// (InsertListItemOperation, ListUpdateOperation, DeleteListItemOperation, which send through
+		/// AddListItemActivity, UpdateListItem and DeleteItemCall) with the list and each value under
+		/// its column's name as their inputs. UPDATE and DELETE change the items the WHERE selects,
+		/// one request an item by its ID. Gives the number of items changed.
 		/// </summary>
 		private int Write(SqlParser parsed, QueryParameterCollection parameters)
 		{
@@ -156,13 +156,13 @@ namespace ODataProvider
 				int added = 0;
 				foreach (SqlCollection<SqlExpression> values in parsed.GetInsert().GetValues())
 				{
-					BuilderState input = OperationInputs(table);
+					PropertyBag input = WriteInputs(table);
 					SqlCollection<SqlColumn> names = statement.GetColumns();
 					for (int i = 0; i < names.Size(); i++)
 					{
 						AddValue(input, Column(columns, names.Get(i).GetColumnName()), Evaluate(values.Get(i), null, parameters));
 					}
-					new AddListItemActivity().Execute(new CommandArguments(input));
+					RunOperation(new InsertListItemOperation(), input, parsed, parameters);
 					added++;
 				}
 				return added;
@@ -179,18 +179,18 @@ namespace ODataProvider
 			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
 			foreach (BuilderState row in rows)
 			{
-				BuilderState input = OperationInputs(table);
-				input.AI("itemid", row.Dk(key.GetColumnName()));
+				PropertyBag input = WriteInputs(table);
+				input.AU(key.GetColumnName(), row.Dk(key.GetColumnName()));
 				if (parsed.GetDelete() != null)
 				{
-					new DeleteItemCall().Execute(new CommandArguments(input));
+					RunOperation(new DeleteListItemOperation(), input, parsed, parameters);
 					continue;
 				}
 				foreach (SqlColumn set in statement.GetColumns())
 				{
 					AddValue(input, Column(columns, set.GetColumnName()), Evaluate(set.GetValueExpr(), row, parameters));
 				}
-				new UpdateListItem().Execute(new CommandArguments(input));
+				RunOperation(new ListUpdateOperation(), input, parsed, parameters);
 			}
 			return rows.Count;
 		}
@@ -221,18 +221,13 @@ namespace ODataProvider
 				inputs.AU(parameter.GetName().TrimStart('@'), value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}
 			inputs.AU("operationname", operation.Groups[1].Value);
-			ProcedureRows rows = new ProcedureRows();
-			ExecutionContext context = new ExecutionContext(inputs, rows);
-			context.SetValue("connection", connection);
-			context.SetValue("query", parsed);
-			context.SetValue("parameters", parameters);
-			ExecutionContext.Run(new OperationExecutor(), new BusItemCaller(context));
+			List<BuilderState> rows = RunOperation(new OperationExecutor(), inputs, parsed, parameters);
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (Match output in Regex.Matches(script, "<output\\s+name=\"([^\"]+)\"(?:\\s+xs:type=\"([^\"]+)\")?[^>]*?desc=\"([^\"]*)\""))
 			{
 				columns.Add(ColumnInfoFactory.o("", "SOAP", name, output.Groups[1].Value, "2000", columns.Count, output.Groups[2].Success ? output.Groups[2].Value : "string", false, true, "", output.Groups[3].Value, "", "", false, null, false));
 			}
-			return new RowsResultSet(columns.ToArray(), rows.Rows.ToArray());
+			return new RowsResultSet(columns.ToArray(), rows.ToArray());
 		}
 
 		/// <summary>The items a procedure's operation pushes, each a row (names without their namespace prefix).</summary>
@@ -255,12 +250,33 @@ namespace ODataProvider
 			return found;
 		}
 
-		/// <summary>A name#, value# and format# input of a list item operation: the column's internal name, the value as text, its data type.</summary>
-		private static void AddValue(BuilderState input, ColumnInfo column, object value)
+		/// <summary>A value of the statement under its column's name, as the list item operations read it (null as "").</summary>
+		private static void AddValue(PropertyBag input, ColumnInfo column, object value)
 		{
-			input.AH("name", column.GetExtraInfo("internalcolumnname"));
-			input.AH("value", value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
-			input.AH("format", column.GetDataType() + "");
+			input.AU(column.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+		}
+
+		/// <summary>The inputs of a list item operation of the procedure map: the list (table).</summary>
+		private static PropertyBag WriteInputs(string table)
+		{
+			PropertyBag input = new PropertyBag();
+			input.AU("table", table);
+			return input;
+		}
+
+		/// <summary>
+		/// Runs an operation of the procedure map in the script runtime's context: the inputs, this
+		/// connection, the statement and its parameters as the context's values. Gives the items it pushes.
+		/// </summary>
+		private List<BuilderState> RunOperation(ConnectionCommandBase operation, PropertyBag inputs, SqlParser parsed, QueryParameterCollection parameters)
+		{
+			ProcedureRows rows = new ProcedureRows();
+			ExecutionContext context = new ExecutionContext(inputs, rows);
+			context.SetValue("connection", connection);
+			context.SetValue("query", parsed);
+			context.SetValue("parameters", parameters);
+			ExecutionContext.Run(operation, new BusItemCaller(context));
+			return rows.Rows;
 		}
 
 		/// <summary>The inputs of a list item operation: the list, the site and the connection's credentials, authentication, timeout and proxy.</summary>

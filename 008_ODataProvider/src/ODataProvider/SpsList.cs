@@ -138,7 +138,7 @@ namespace ODataProvider
 							columnNamesByKey.s(((string)internalName.ToLower()), names);
 							dataTypesByKey.s(((string)internalName.ToLower()), dataTypes);
 						}
-						RequestData.AI("internalname#", internalName);
+						RequestData.SetValue("internalname#", internalName);
 					}
 				}
 				catch (Exception ex)
@@ -566,14 +566,14 @@ namespace ODataProvider
 						{
 							if ((context.GetVariable(columnName) != null))
 							{
-								RequestData.AI("name#", column.GetExtraInfo("internalcolumnname"));
-								RequestData.AI("value#", context.GetVariable(columnName));
-								RequestData.AI("format#", "" + column.GetDataType());
+								RequestData.SetValue("name#", column.GetExtraInfo("internalcolumnname"));
+								RequestData.SetValue("value#", context.GetVariable(columnName));
+								RequestData.SetValue("format#", "" + column.GetDataType());
 							}
 							else if ((queryColumns.IndexOf(columnName.ToLower()) != -1)){
-								RequestData.AI("name#", column.GetExtraInfo("internalcolumnname"));
-								RequestData.AI("value#", "");
-								RequestData.AI("format#", "" + column.GetDataType());
+								RequestData.SetValue("name#", column.GetExtraInfo("internalcolumnname"));
+								RequestData.SetValue("value#", "");
+								RequestData.SetValue("format#", "" + column.GetDataType());
 							}
 						}
 						else if ((column.GetIsKey() && (!columnName.Equals("FileRef"))))
