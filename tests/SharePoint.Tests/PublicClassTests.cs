@@ -258,7 +258,35 @@ namespace SharePoint.Tests
                     Assert.Equal("i:0#.w|corp\\dan", reader["LoginName"]);
                 }
                 Assert.Contains("Group cannot be found", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC AddUserToGroup @LoginName = 'x', @Group = 'Nobody'")).Message);
-                Assert.Contains("no script runtime", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CreateSchema Table = 'Tasks'")).Message);
+                Assert.Contains("no script runtime", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CopyDocument @DocumentName = 'a.txt'")).Message);
+            }
+        }
+
+        [Fact]
+        public void CreateSchemaWritesTheSchemaOfAListsColumns()
+        {
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "sp-schema-" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(folder);
+            try
+            {
+                using (LocalSharePointServer server = TasksServer())
+                using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+                {
+                    using (SharePointDataReader reader = Run(connection, "EXEC CreateSchema @Table = 'Tasks', @SchemaDirectory = '" + folder + "'"))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal("success", reader["Result"]);
+                        Assert.Equal("4", reader["Columns"]);
+                    }
+                    string schema = System.IO.File.ReadAllText(System.IO.Path.Combine(folder, "Tasks.rsd"));
+                    Assert.Contains("<attr name='PercentComplete' xs:type='double' description='An automatically generated column representing the % Complete field in SharePoint.' readonly='true' other='Number'/>", schema);
+                    Assert.Contains("<api:set attr='list' value='Tasks'/>", schema);
+                    Assert.Contains("must be written inside the schema directory", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CreateSchema @Table = '../Tasks', @SchemaDirectory = '" + folder + "'")).Message);
+                }
+            }
+            finally
+            {
+                System.IO.Directory.Delete(folder, true);
             }
         }
 

@@ -32,7 +32,11 @@ namespace ODataProvider
 		private List<string> ValuesOf(string name, bool create)
 		{
 			List<string> list;
-			if (!this.values.TryGetValue(name, out list) && create)
+			// The operations' outputs stand in their namespace (sps:title); a reader may name them
+			// without it (title).
+			if (this.values.TryGetValue(name, out list)) return list;
+			if (!create && name.IndexOf(':') < 0) this.values.TryGetValue(SharePointConnectionBuilder.ProviderAlias + ":" + name, out list);
+			if (create)
 			{
 				list = new List<string>();
 				this.values[name] = list;

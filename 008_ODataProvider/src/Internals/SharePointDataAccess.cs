@@ -196,21 +196,28 @@ namespace ODataProvider
 		}
 
 		/// <summary>
-		/// EXEC of a procedure of the SOAP schema: its script names the operation it runs through
-		/// the operation map (OperationExecutor, sharepointadoExecuteOperation) by its operationname;
-		/// that operation runs in the script runtime's context with the EXEC's arguments as its
-		/// inputs and this connection, statement and parameters as its context values. The items
-		/// it pushes are the rows, under the procedure's outputs (without the operations' sps:
-		/// prefix). A procedure whose script does anything else is refused: script text is not
-		/// interpreted here.
+		/// EXEC of a procedure of the SOAP schema: its script calls an operation by name with the
+		/// procedure's inputs: sharepointadoExecuteOperation, the operation map (OperationExecutor),
+		/// with the operationname the script sets; sharepointadoUploadDocument (DocumentUploader) and
+		/// sharepointadoCreateSchema (SchemaGenerator). That operation runs in the script runtime's
+		/// context with the EXEC's arguments as its inputs and this connection, statement and
+		/// parameters as its context values. The items it pushes are the rows, under the
+		/// procedure's outputs (without the operations' sps: prefix). A procedure whose script
+		/// calls anything else (or renames its inputs, as CopyDocument's does) is refused: script
+		/// text is not interpreted here.
 		/// </summary>
 		private IResultSet ExecuteProcedure(SqlParser parsed, QueryParameterCollection parameters)
 		{
 			string name = ColumnInfoFactory.W(parsed.GetExec().GetTable().GetName());
 			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(name.ToUpperInvariant() + ".MIROREL");
 			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			Match call = Regex.Match(script, "op=[\"'](\\w+)[\"']");
 			Match operation = Regex.Match(script, "attr=\"(?:globalin\\.|_input\\.)?operationname\"\\s+value=\"(\\w+)\"");
-			if (!operation.Success || script.IndexOf("op=\"sharepointadoExecuteOperation\"", StringComparison.Ordinal) < 0)
+			ConnectionCommandBase run = null;
+			if (call.Success && call.Groups[1].Value == "sharepointadoExecuteOperation" && operation.Success) run = new OperationExecutor();
+			else if (call.Success && call.Groups[1].Value == "sharepointadoUploadDocument") run = new DocumentUploader();
+			else if (call.Success && call.Groups[1].Value == "sharepointadoCreateSchema") run = new SchemaGenerator();
+			if (run == null)
 			{
 				throw ErrorFactory2.e("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
 			}
@@ -220,10 +227,10 @@ namespace ODataProvider
 				object value = parameter.GetOriginalValue();
 				inputs.AU(parameter.GetName().TrimStart('@'), value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}
-			inputs.AU("operationname", operation.Groups[1].Value);
-			List<BuilderState> rows = RunOperation(new OperationExecutor(), inputs, parsed, parameters);
+			if (operation.Success) inputs.AU("operationname", operation.Groups[1].Value);
+			List<BuilderState> rows = RunOperation(run, inputs, parsed, parameters);
 			List<ColumnInfo> columns = new List<ColumnInfo>();
-			foreach (Match output in Regex.Matches(script, "<output\\s+name=\"([^\"]+)\"(?:\\s+xs:type=\"([^\"]+)\")?[^>]*?desc=\"([^\"]*)\""))
+			foreach (Match output in Regex.Matches(script, "<output\\s+name=[\"']([^\"']+)[\"'](?:\\s+xs:type=[\"']([^\"']+)[\"'])?[^>]*?desc=[\"']([^\"']*)[\"']"))
 			{
 				columns.Add(ColumnInfoFactory.o("", "SOAP", name, output.Groups[1].Value, "2000", columns.Count, output.Groups[2].Success ? output.Groups[2].Value : "string", false, true, "", output.Groups[3].Value, "", "", false, null, false));
 			}
