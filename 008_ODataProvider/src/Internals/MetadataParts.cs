@@ -173,64 +173,6 @@ namespace ODataProvider
 	}
 
 	/// <summary>
-	/// A row of a result: an item (its values by name) with its source name and, for a row read by
-	/// position, where its values stand.
-	/// </summary>
-	internal sealed class ResultRow : PropertyBag
-	{
-		public readonly string Source;
-		public readonly RowSourceOptions Options;
-
-		public ResultRow(string source, RowSourceOptions options)
-		{
-			Source = source;
-			Options = options;
-		}
-
-		/// <summary>A row over the item's values.</summary>
-		internal ResultRow(BuilderState item) : base(item) { }
-
-		/// <summary>How many values stand under the name.</summary>
-		public int F(string name) { return Item.DM(name); }
-
-		/// <summary>The names that begin with the prefix ("" all).</summary>
-		public ObjectList2 Z(string prefix)
-		{
-			ObjectList2 names = new ObjectList2();
-			names.AddRange(GetNames(prefix));
-			return names;
-		}
-
-		/// <summary>The row's values, as an item.</summary>
-		public BuilderState V() { return Item; }
-
-		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
-		public void rH(BuilderState values) { Item.DR(values); }
-	}
-
-	/// <summary>The item of a result row: each column's value under its name (the row's own values too).</summary>
-	internal sealed class IRowBuilder : ArgumentWrapper
-	{
-		public IRowBuilder(ResultRow row, bool readOnly) : base(row)
-		{
-			RowSourceOptions options = row.Options;
-			if (options != null)
-			{
-				foreach (KeyValuePair<string, object> column in options.Index)
-				{
-					int index = Convert.ToInt32(column.Value, CultureInfo.InvariantCulture);
-					object value = index < options.Values.Count ? options.Values[index] : null;
-					AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
-				}
-			}
-			DB(readOnly);
-		}
-
-		/// <summary>The row.</summary>
-		public new ResultRow O() { return (ResultRow)base.O(); }
-	}
-
-	/// <summary>
 	/// The values of an operation's item by name (several under a name by index): the item the
 	/// runtime hands between operations; its values are those of its BuilderState view (Item).
 	/// </summary>
@@ -248,6 +190,34 @@ namespace ODataProvider
 		{
 			this.Item = item;
 		}
+
+		// A row of a result read by position (the other version's name for this item is ResultRow):
+		// its source name and where its values stand.
+		public readonly string Source;
+		public readonly RowSourceOptions Options;
+
+		public PropertyBag(string source, RowSourceOptions options) : this()
+		{
+			Source = source;
+			Options = options;
+		}
+
+		/// <summary>How many values stand under the name.</summary>
+		public int F(string name) { return Item.DM(name); }
+
+		/// <summary>The names that begin with the prefix ("" all).</summary>
+		public ObjectList2 Z(string prefix)
+		{
+			ObjectList2 names = new ObjectList2();
+			names.AddRange(GetNames(prefix));
+			return names;
+		}
+
+		/// <summary>The values, as an item.</summary>
+		public BuilderState V() { return Item; }
+
+		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
+		public void rH(BuilderState values) { Item.DR(values); }
 
 		/// <summary>An item with a name and its flags (the authentication item of a request).</summary>
 		public PropertyBag(string name, bool first, bool second) : this()
@@ -307,6 +277,25 @@ namespace ODataProvider
 		public ArgumentWrapper(PropertyBag bag) : base(bag.Item)
 		{
 			this.bag = bag;
+		}
+
+		/// <summary>
+		/// The item of a result row (the other version's name for it is IRowBuilder): each column's
+		/// value, where the row's options place it, under its name; read-only as asked.
+		/// </summary>
+		public ArgumentWrapper(PropertyBag row, bool readOnly) : this(row)
+		{
+			RowSourceOptions options = row.Options;
+			if (options != null)
+			{
+				foreach (KeyValuePair<string, object> column in options.Index)
+				{
+					int index = Convert.ToInt32(column.Value, CultureInfo.InvariantCulture);
+					object value = index < options.Values.Count ? options.Values[index] : null;
+					AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
+				}
+			}
+			DB(readOnly);
 		}
 
 		public PropertyBag O() { return bag; }

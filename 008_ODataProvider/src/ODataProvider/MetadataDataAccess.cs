@@ -2,6 +2,8 @@ using System;
 using System.Linq;
 using System.Data;
 using EvdeFen.Sql;
+using ResultRow = ODataProvider.PropertyBag;
+using IRowBuilder = ODataProvider.ArgumentWrapper;
 
 namespace ODataProvider {
 	internal class MetadataDataAccess : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation {

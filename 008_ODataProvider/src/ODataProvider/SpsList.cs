@@ -1,6 +1,8 @@
 using System;
 using System.Data.SqlTypes;
 using EvdeFen.Sql;
+using ResultRow = ODataProvider.PropertyBag;
+using IRowBuilder = ODataProvider.ArgumentWrapper;
 using IOperation = ODataProvider.ConnectionCommandBase;
 using IResultHandler = ODataProvider.ScriptSource;
 using RequestContext = ODataProvider.CommandArguments;
