@@ -103,6 +103,9 @@ namespace SharePoint.Tests
             else if (request.Path.EndsWith("/_vti_bin/UserGroup.asmx") && method.StartsWith("GetGroupCollectionFrom")) result = GroupCollection(method, Between(body, "<userLoginName>", "</userLoginName>"));
             else if (request.Path.EndsWith("/_vti_bin/permissions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetPermissionCollection") result = PermissionCollection(Between(body, "<objectName>", "</objectName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/Webs.asmx") && method == "GetWebCollection") result = "<Webs>" + string.Concat(Webs.Select(w => "<Web Title=\"" + Esc(w.Key) + "\" Url=\"" + Esc(w.Value) + "\" />")) + "</Webs>";
+            else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "AddView") result = AddView(Between(body, "<listName>", "</listName>"), Between(body, "<viewName>", "</viewName>"), Between(body, "<type>", "</type>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetView") result = GetView(Between(body, "<listName>", "</listName>"), Between(body, "<viewName>", "</viewName>"), out status);
+            else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "DeleteView") result = DeleteView(Between(body, "<listName>", "</listName>"), Between(body, "<viewName>", "</viewName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/Views.asmx") && method == "GetViewCollection") result = ViewCollection(Between(body, "<listName>", "</listName>"), out status);
             else if (request.Path.EndsWith("/_vti_bin/versions.asmx", StringComparison.OrdinalIgnoreCase) && method == "GetVersions") result = VersionResults(Between(body, "<fileName>", "</fileName>"), out status);
             else if (!request.Path.EndsWith("/_vti_bin/Lists.asmx")) { status = 404; result = ""; }
@@ -206,6 +209,36 @@ namespace SharePoint.Tests
         }
 
         /// <summary>The views of the list.</summary>
+        /// <summary>Adds a view of the name and type to the list (AddView), its id the next {Vn}; answers the view.</summary>
+        private string AddView(string listName, string viewName, string type, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> views;
+            if (!Views.TryGetValue(listName, out views)) { status = 500; return Fault("List does not exist."); }
+            Dictionary<string, string> view = new Dictionary<string, string> { { "Name", "{V" + (views.Count + 1) + "}" }, { "DisplayName", viewName }, { "Type", type }, { "Url", "/sites/test/Lists/" + listName + "/" + viewName + ".aspx" }, { "DefaultView", "FALSE" } };
+            views.Add(view);
+            return "<View" + string.Concat(view.Select(a => " " + a.Key + "=\"" + Esc(a.Value) + "\"")) + " />";
+        }
+
+        /// <summary>The view of that id of the list (GetView).</summary>
+        private string GetView(string listName, string viewId, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> views;
+            Dictionary<string, string> view = Views.TryGetValue(listName, out views) ? views.FirstOrDefault(v => v["Name"] == viewId) : null;
+            if (view == null) { status = 500; return Fault("View does not exist."); }
+            return "<View" + string.Concat(view.Select(a => " " + a.Key + "=\"" + Esc(a.Value) + "\"")) + " />";
+        }
+
+        /// <summary>Removes the view of that id from the list (DeleteView).</summary>
+        private string DeleteView(string listName, string viewId, out int status)
+        {
+            status = 200;
+            List<Dictionary<string, string>> views;
+            if (!Views.TryGetValue(listName, out views) || views.RemoveAll(v => v["Name"] == viewId) == 0) { status = 500; return Fault("View does not exist."); }
+            return "";
+        }
+
         private string ViewCollection(string listName, out int status)
         {
             status = 200;

@@ -414,7 +414,7 @@ namespace SharePoint.Tests
                 using (SharePointDataReader reader = Run(connection, "SELECT ID, Name, Type, IsDefault, List FROM Views WHERE List = 'Tasks'"))
                 {
                     Assert.True(reader.Read());
-                    Assert.Equal("{A1}", reader["ID"]);
+                    Assert.Equal("Tasks|{A1}", reader["ID"]);
                     Assert.Equal("All Items", reader["Name"]);
                     Assert.Equal("HTML", reader["Type"]);
                     Assert.Equal(true, reader["IsDefault"]);
@@ -428,6 +428,23 @@ namespace SharePoint.Tests
                 Assert.Equal("/sites/test/_vti_bin/Views.asmx", request.Path);
                 Assert.Contains("<listName>Tasks</listName>", request.Body);
                 Assert.Contains("specify the List", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM Views")).Message);
+            }
+        }
+
+        [Fact]
+        public void InsertsAndDeletesOnTheViewsViewAddAndDeleteViews()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Views["Tasks"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "{A1}" }, { "DisplayName", "All Items" }, { "Type", "HTML" }, { "Url", "/sites/test/Lists/Tasks/AllItems.aspx" }, { "DefaultView", "TRUE" } } };
+                Assert.Equal(1, Change(connection, "INSERT INTO Views (List, Name, Type, Fields) VALUES ('Tasks', 'Mine', 'GRID', 'Title')"));
+                Assert.Contains("<viewName>Mine</viewName>", server.Requests.Last().Body);
+                Assert.Equal(new[] { "{A1}", "{V2}" }, server.Views["Tasks"].Select(v => v["Name"]).ToArray());
+                Assert.Equal(1, Change(connection, "DELETE FROM Views WHERE ID = 'Tasks|{A1}'"));
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/DeleteView", server.Requests.Last().SoapAction.Trim('"'));
+                Assert.Equal(new[] { "Mine" }, server.Views["Tasks"].Select(v => v["DisplayName"]).ToArray());
             }
         }
 

@@ -149,6 +149,7 @@ namespace ODataProvider
 			{
 				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
 			}
+			if (StringHelper.sN(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
 			ColumnInfo[] columns = listColumns.W();
 			if (parsed.GetInsert() != null)
@@ -255,6 +256,63 @@ namespace ODataProvider
 			ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), name));
 			if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", name);
 			return found;
+		}
+
+		/// <summary>
+		/// INSERT, UPDATE and DELETE on the Views view run the view operation (ListViewOperation)
+		/// with spsAddView, spsUpdateView or spsDeleteView, as the view's script does: an INSERT
+		/// with its values; an UPDATE or DELETE for each view the WHERE selects, by its ID, an
+		/// UPDATE with the view's values and the SET's in their place. Gives the number of views.
+		/// </summary>
+		private int WriteViews(SqlParser parsed, QueryParameterCollection parameters)
+		{
+			SqlStatement statement = parsed.GetStatement();
+			if (parsed.GetInsert() != null)
+			{
+				int added = 0;
+				foreach (SqlCollection<SqlExpression> values in parsed.GetInsert().GetValues())
+				{
+					BuilderState input = new BuilderState();
+					for (int i = 0; i < statement.GetColumns().Size(); i++)
+					{
+						object value = Evaluate(values.Get(i), null, parameters);
+						input.AI(statement.GetColumns().Get(i).GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+					}
+					RunViewOperation("spsAddView", input, parsed, parameters);
+					added++;
+				}
+				return added;
+			}
+			List<BuilderState> rows = OperationRows(Array.Find(OperationViews, v => v[0] == "Views"), statement.GetCriteria(), parameters);
+			if (statement.GetCriteria() != null)
+			{
+				SqlExpression criteria = statement.GetCriteria();
+				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
+			}
+			foreach (BuilderState row in rows)
+			{
+				BuilderState input = new BuilderState();
+				input.DR(row);
+				if (parsed.GetUpdate() != null)
+				{
+					foreach (SqlColumn set in statement.GetColumns())
+					{
+						object value = Evaluate(set.GetValueExpr(), row, parameters);
+						input.AI(set.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+					}
+				}
+				RunViewOperation(parsed.GetUpdate() != null ? "spsUpdateView" : "spsDeleteView", input, parsed, parameters);
+			}
+			return rows.Count;
+		}
+
+		/// <summary>Runs the view operation (ListViewOperation) with the operation name and the inputs; gives the views it pushes.</summary>
+		private List<BuilderState> RunViewOperation(string operationName, BuilderState input, SqlParser parsed, QueryParameterCollection parameters)
+		{
+			PropertyBag inputs = new PropertyBag();
+			inputs.Item.DR(input);
+			inputs.AU("operationname", operationName);
+			return RunOperation(new ListViewOperation(), inputs, parsed, parameters);
 		}
 
 		/// <summary>A value of the statement under its column's name, as the list item operations read it (null as "").</summary>
@@ -487,7 +545,7 @@ namespace ODataProvider
 			new string[] { "Groups", "GROUPS.RSD", "UserName" },
 			new string[] { "Permissions", "PERMISSIONS.RSD", "ObjectName", "ObjectType", "ItemID" },
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
-			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
+			new string[] { "Views", "VIEWS.RSD", "List", "ViewID", "ID" },
 			new string[] { "Subsites", "SUBSITES.RSD" },
 			new string[] { "FileVersions", "FILEVERSIONS.RSD", "Library", "File" },
 		};
@@ -495,8 +553,9 @@ namespace ODataProvider
 		/// <summary>
 		/// The rows of a view its operation gives (ListUsers, ListRoles, ListGroupsActivity, ObjectPermissionsActivity, ListAttachmentsActivity,
 		/// ListViews, GetSubsite, ListFileVersions), run with the connection's settings and the inputs the WHERE gives; each row
-		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
-		/// a view's ID is its view id.
+		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL.
+		/// The views are listed by the view operation (ListViewOperation, spsListViews), which gives
+		/// a view's ID as its list and view id (list|viewid).
 		/// </summary>
 		private List<BuilderState> OperationRows(string[] view, SqlExpression criteria, QueryParameterCollection parameters)
 		{
@@ -530,8 +589,8 @@ namespace ODataProvider
 			}
 			else
 			{
-				if (StringHelper.GD(input.Dk("List"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
-				new ListViews().Execute(args);
+				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();
 			foreach (BuilderState row in args.GetRows())
@@ -539,7 +598,6 @@ namespace ODataProvider
 				for (int i = 2; i < view.Length; i++) if (input.Dk(view[i]) != null) row.AI(view[i], input.Dk(view[i]));
 				string url = row.Dk("Url");
 				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
-				if (view[0] == "Views") row.AI("ID", row.Dk("ViewID"));
 				if (view[0] == "FileVersions") row.AI("ID", row.Dk("version"));
 				rows.Add(row);
 			}
