@@ -354,13 +354,7 @@ namespace ODataProvider
 			input.AI("password", connection.GetConnectionProperty("Password") ?? "");
 			input.AI("edition", (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant());
 			input.AI("authscheme", connection.GetConnectionProperty("AuthScheme") ?? "NTLM");
-			input.AI("timeout", connection.GetIntProperty("Timeout", 60) + "");
-			string[] proxy = { "ProxyServer", "proxy_server", "ProxyPort", "proxy_port", "ProxyUser", "proxy_user", "ProxyPassword", "proxy_password", "ProxyAuthScheme", "proxy_authscheme" };
-			for (int i = 0; i < proxy.Length; i += 2)
-			{
-				string value = connection.GetConnectionProperty(proxy[i]);
-				if (!StringHelper.GD(value)) input.AI(proxy[i + 1], value);
-			}
+			ColumnProvider.c(input, connection);
 			return input;
 		}
 
