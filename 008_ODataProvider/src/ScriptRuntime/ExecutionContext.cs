@@ -61,8 +61,6 @@ namespace ODataProvider
 
 		public PropertyBag GetVariables() { return variables; }
 
-		public PropertyBag GetInput() { return variables; }
-
 		public PropertyBag GetWorkItem() { return workItem; }
 
 		public PropertyBag GetResultItem() { return resultItem; }
@@ -238,47 +236,32 @@ namespace ODataProvider
 		}
 	}
 
-	/// <summary>Steps through the items an operation pushes.</summary>
+	/// <summary>A cursor over the items an operation pushes (BusItemCaller.OpenCursor makes it; no caller reads it).</summary>
 	internal interface IItemCursor
 	{
-		/// <summary>Moves to the next item; false past the last.</summary>
-		bool Next();
-
-		/// <summary>The item at the position.</summary>
-		BuilderState Current();
 	}
 
-	/// <summary>The items of an operation, run on the first step.</summary>
+	/// <summary>The operation (given or named) and input a cursor would run.</summary>
 	internal sealed class ItemCursor : IItemCursor
 	{
-		private readonly BusItemCaller caller;
-		private readonly string operation;
-		private readonly ConnectionCommandBase command;
-		private readonly BuilderState input;
-		private BuilderState[] items;
-		private int position = -1;
+		public readonly BusItemCaller Caller;
+		public readonly string Operation;
+		public readonly ConnectionCommandBase Command;
+		public readonly BuilderState Input;
 
 		public ItemCursor(BusItemCaller caller, ConnectionCommandBase command, BuilderState input)
 		{
-			this.caller = caller;
-			this.command = command;
-			this.input = input;
+			Caller = caller;
+			Command = command;
+			Input = input;
 		}
 
 		public ItemCursor(BusItemCaller caller, string operation, BuilderState input)
 		{
-			this.caller = caller;
-			this.operation = operation;
-			this.input = input;
+			Caller = caller;
+			Operation = operation;
+			Input = input;
 		}
-
-		public bool Next()
-		{
-			if (items == null) items = command != null ? caller.QueryItems(command, input) : caller.QueryItems(operation, input);
-			return ++position < items.Length;
-		}
-
-		public BuilderState Current() { return items[position]; }
 	}
 
 	/// <summary>The references and state of the script runtime.</summary>
