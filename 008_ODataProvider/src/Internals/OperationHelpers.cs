@@ -59,7 +59,6 @@ namespace ODataProvider
 	internal static partial class TextHelper
 	{
 		public static string substring(string text, int start, int end) { return a(text, start, end); }
-
 	}
 
 	internal static partial class ByteEncoding
