@@ -236,6 +236,61 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AnExecOfAProcedureRunsTheOperationItsScriptNames()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Groups["Members"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "Ann" }, { "LoginName", "i:0#.w|corp\\ann" } } };
+                using (SharePointDataReader reader = Run(connection, "EXEC AddUserToGroup @LoginName = 'i:0#.w|corp\\dan', @Group = 'Members'"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal(true, reader["Result"]);
+                    Assert.False(reader.Read());
+                }
+                LocalSharePointServer.Request request = server.Requests.Last();
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/directory/AddUserCollectionToGroup", request.SoapAction.Trim('"'));
+                Assert.Contains("<groupName>Members</groupName>", request.Body);
+                using (SharePointDataReader reader = Run(connection, "SELECT LoginName FROM Users WHERE [Group] = 'Members' ORDER BY LoginName DESC"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("i:0#.w|corp\\dan", reader["LoginName"]);
+                }
+                Assert.Contains("Group cannot be found", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC AddUserToGroup @LoginName = 'x', @Group = 'Nobody'")).Message);
+                Assert.Contains("no script runtime", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CopyDocument @DocumentName = 'a.txt'")).Message);
+            }
+        }
+
+        [Fact]
+        public void CreateSchemaWritesTheSchemaOfAListsColumns()
+        {
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "sp-schema-" + Guid.NewGuid().ToString("N"));
+            System.IO.Directory.CreateDirectory(folder);
+            try
+            {
+                using (LocalSharePointServer server = TasksServer())
+                using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+                {
+                    using (SharePointDataReader reader = Run(connection, "EXEC CreateSchema @Table = 'Tasks', @SchemaDirectory = '" + folder + "'"))
+                    {
+                        Assert.True(reader.Read());
+                        Assert.Equal("success", reader["Result"]);
+                        Assert.Equal("4", reader["Columns"]);
+                    }
+                    string schema = System.IO.File.ReadAllText(System.IO.Path.Combine(folder, "Tasks.rsd"));
+                    Assert.Contains("<attr name='PercentComplete' xs:type='double' description='An automatically generated column representing the % Complete field in SharePoint.' readonly='true' other='Number'/>", schema);
+                    Assert.Contains("<api:set attr='list' value='Tasks'/>", schema);
+                    Assert.Contains("must be written inside the schema directory", Assert.ThrowsAny<Exception>(() => Run(connection, "EXEC CreateSchema @Table = '../Tasks', @SchemaDirectory = '" + folder + "'")).Message);
+                }
+            }
+            finally
+            {
+                System.IO.Directory.Delete(folder, true);
+            }
+        }
+
+        [Fact]
         public void TheUsersViewListsTheUsersOfTheGroupItsWhereGives()
         {
             using (LocalSharePointServer server = TasksServer())
@@ -359,7 +414,7 @@ namespace SharePoint.Tests
                 using (SharePointDataReader reader = Run(connection, "SELECT ID, Name, Type, IsDefault, List FROM Views WHERE List = 'Tasks'"))
                 {
                     Assert.True(reader.Read());
-                    Assert.Equal("{A1}", reader["ID"]);
+                    Assert.Equal("Tasks|{A1}", reader["ID"]);
                     Assert.Equal("All Items", reader["Name"]);
                     Assert.Equal("HTML", reader["Type"]);
                     Assert.Equal(true, reader["IsDefault"]);
@@ -373,6 +428,23 @@ namespace SharePoint.Tests
                 Assert.Equal("/sites/test/_vti_bin/Views.asmx", request.Path);
                 Assert.Contains("<listName>Tasks</listName>", request.Body);
                 Assert.Contains("specify the List", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT * FROM Views")).Message);
+            }
+        }
+
+        [Fact]
+        public void InsertsAndDeletesOnTheViewsViewAddAndDeleteViews()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                server.Views["Tasks"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "{A1}" }, { "DisplayName", "All Items" }, { "Type", "HTML" }, { "Url", "/sites/test/Lists/Tasks/AllItems.aspx" }, { "DefaultView", "TRUE" } } };
+                Assert.Equal(1, Change(connection, "INSERT INTO Views (List, Name, Type, Fields) VALUES ('Tasks', 'Mine', 'GRID', 'Title')"));
+                Assert.Contains("<viewName>Mine</viewName>", server.Requests.Last().Body);
+                Assert.Equal(new[] { "{A1}", "{V2}" }, server.Views["Tasks"].Select(v => v["Name"]).ToArray());
+                Assert.Equal(1, Change(connection, "DELETE FROM Views WHERE ID = 'Tasks|{A1}'"));
+                Assert.Equal("http://schemas.microsoft.com/sharepoint/soap/DeleteView", server.Requests.Last().SoapAction.Trim('"'));
+                Assert.Equal(new[] { "Mine" }, server.Views["Tasks"].Select(v => v["DisplayName"]).ToArray());
             }
         }
 

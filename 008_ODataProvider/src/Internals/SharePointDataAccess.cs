@@ -50,7 +50,14 @@ namespace ODataProvider
 			List<TableInfo> tables = new List<TableInfo>();
 			foreach (string[] list in ReadLists())
 			{
-				if (table == null || StringHelper.sN(table, list[1])) tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), list[1], "TABLE", null, list[2], false, null));
+				if (table != null && !StringHelper.sN(table, list[1])) continue;
+				// As the table listing (ListTablesProvider) describes a list to the operations: its
+				// internal name, template and default view.
+				System.Collections.Hashtable extra = new System.Collections.Hashtable();
+				extra["internaltablename"] = list[1];
+				extra["basetemplate"] = SharePointConnectionBuilder.GetListTemplateName(list[3]) ?? "";
+				extra["defaultviewurl"] = list[4];
+				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), list[1], "TABLE", null, list[2], false, extra));
 			}
 			return tables.ToArray();
 		}
@@ -72,6 +79,10 @@ namespace ODataProvider
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
 		{
 			SqlParser parsed = query.GetQuery();
+			if (parsed != null && parsed.GetExec() != null)
+			{
+				return ExecuteProcedure(parsed, parameters);
+			}
 			if (parsed != null && (parsed.GetInsert() != null || parsed.GetUpdate() != null || parsed.GetDelete() != null) && parsed.GetStatement().GetTable() != null)
 			{
 				return new ResultSetOperation(Write(parsed, parameters));
@@ -124,11 +135,11 @@ namespace ODataProvider
 		}
 
 		/// <summary>
-		/// INSERT, UPDATE and DELETE on a list run the list item operations (AddListItemActivity,
-		/// UpdateListItem, DeleteItemCall) with the connection's settings as their inputs, the list
-		/// and its columns under their internal names and each value with its column's type as its
-		/// format. UPDATE and DELETE change the items the WHERE selects, one request an item by its ID.
-		/// Gives the number of items changed.
+		/// INSERT, UPDATE and DELETE on a list run the list item operations of the procedure map
+		/// (InsertListItemOperation, ListUpdateOperation, DeleteListItemOperation, which send through
+		/// AddListItemActivity, UpdateListItem and DeleteItemCall) with the list and each value under
+		/// its column's name as their inputs. UPDATE and DELETE change the items the WHERE selects,
+		/// one request an item by its ID. Gives the number of items changed.
 		/// </summary>
 		private int Write(SqlParser parsed, QueryParameterCollection parameters)
 		{
@@ -138,6 +149,7 @@ namespace ODataProvider
 			{
 				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
 			}
+			if (StringHelper.sN(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
 			ColumnInfo[] columns = listColumns.W();
 			if (parsed.GetInsert() != null)
@@ -145,13 +157,13 @@ namespace ODataProvider
 				int added = 0;
 				foreach (SqlCollection<SqlExpression> values in parsed.GetInsert().GetValues())
 				{
-					BuilderState input = OperationInputs(table);
+					PropertyBag input = WriteInputs(table);
 					SqlCollection<SqlColumn> names = statement.GetColumns();
 					for (int i = 0; i < names.Size(); i++)
 					{
 						AddValue(input, Column(columns, names.Get(i).GetColumnName()), Evaluate(values.Get(i), null, parameters));
 					}
-					new AddListItemActivity().Execute(new CommandArguments(input));
+					RunOperation(new InsertListItemOperation(), input, parsed, parameters);
 					added++;
 				}
 				return added;
@@ -168,20 +180,75 @@ namespace ODataProvider
 			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
 			foreach (BuilderState row in rows)
 			{
-				BuilderState input = OperationInputs(table);
-				input.AI("itemid", row.Dk(key.GetColumnName()));
+				PropertyBag input = WriteInputs(table);
+				input.AU(key.GetColumnName(), row.Dk(key.GetColumnName()));
 				if (parsed.GetDelete() != null)
 				{
-					new DeleteItemCall().Execute(new CommandArguments(input));
+					RunOperation(new DeleteListItemOperation(), input, parsed, parameters);
 					continue;
 				}
 				foreach (SqlColumn set in statement.GetColumns())
 				{
 					AddValue(input, Column(columns, set.GetColumnName()), Evaluate(set.GetValueExpr(), row, parameters));
 				}
-				new UpdateListItem().Execute(new CommandArguments(input));
+				RunOperation(new ListUpdateOperation(), input, parsed, parameters);
 			}
 			return rows.Count;
+		}
+
+		/// <summary>
+		/// EXEC of a procedure of the SOAP schema: its script calls an operation by name with the
+		/// procedure's inputs: sharepointadoExecuteOperation, the operation map (OperationExecutor),
+		/// with the operationname the script sets; sharepointadoUploadDocument (DocumentUploader) and
+		/// sharepointadoCreateSchema (SchemaGenerator). That operation runs in the script runtime's
+		/// context with the EXEC's arguments as its inputs and this connection, statement and
+		/// parameters as its context values. The items it pushes are the rows, under the
+		/// procedure's outputs (without the operations' sps: prefix). A procedure whose script
+		/// calls anything else (or renames its inputs, as CopyDocument's does) is refused: script
+		/// text is not interpreted here.
+		/// </summary>
+		private IResultSet ExecuteProcedure(SqlParser parsed, QueryParameterCollection parameters)
+		{
+			string name = ColumnInfoFactory.W(parsed.GetExec().GetTable().GetName());
+			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(name.ToUpperInvariant() + ".MIROREL");
+			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			Match call = Regex.Match(script, "op=[\"'](\\w+)[\"']");
+			Match operation = Regex.Match(script, "attr=\"(?:globalin\\.|_input\\.)?operationname\"\\s+value=\"(\\w+)\"");
+			ConnectionCommandBase run = null;
+			if (call.Success && call.Groups[1].Value == "sharepointadoExecuteOperation" && operation.Success) run = new OperationExecutor();
+			else if (call.Success && call.Groups[1].Value == "sharepointadoUploadDocument") run = new DocumentUploader();
+			else if (call.Success && call.Groups[1].Value == "sharepointadoCreateSchema") run = new SchemaGenerator();
+			if (run == null)
+			{
+				throw ErrorFactory2.e("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
+			}
+			PropertyBag inputs = new PropertyBag();
+			foreach (QueryParameter parameter in parameters)
+			{
+				object value = parameter.GetOriginalValue();
+				inputs.AU(parameter.GetName().TrimStart('@'), value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			}
+			if (operation.Success) inputs.AU("operationname", operation.Groups[1].Value);
+			List<BuilderState> rows = RunOperation(run, inputs, parsed, parameters);
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (Match output in Regex.Matches(script, "<output\\s+name=[\"']([^\"']+)[\"'](?:\\s+xs:type=[\"']([^\"']+)[\"'])?[^>]*?desc=[\"']([^\"']*)[\"']"))
+			{
+				columns.Add(ColumnInfoFactory.o("", "SOAP", name, output.Groups[1].Value, "2000", columns.Count, output.Groups[2].Success ? output.Groups[2].Value : "string", false, true, "", output.Groups[3].Value, "", "", false, null, false));
+			}
+			return new RowsResultSet(columns.ToArray(), rows.ToArray());
+		}
+
+		/// <summary>The items a procedure's operation pushes, each a row (names without their namespace prefix).</summary>
+		private sealed class ProcedureRows : IResponseHandler
+		{
+			public readonly List<BuilderState> Rows = new List<BuilderState>();
+
+			public void WriteItem(ExecutionContext context, PropertyBag item)
+			{
+				BuilderState row = new BuilderState();
+				row.DR(PropertyBag.Normalize(item, true).GetProperties());
+				Rows.Add(row);
+			}
 		}
 
 		private static ColumnInfo Column(ColumnInfo[] columns, string name)
@@ -191,12 +258,90 @@ namespace ODataProvider
 			return found;
 		}
 
-		/// <summary>A name#, value# and format# input of a list item operation: the column's internal name, the value as text, its data type.</summary>
-		private static void AddValue(BuilderState input, ColumnInfo column, object value)
+		/// <summary>
+		/// INSERT, UPDATE and DELETE on the Views view run the view operation (ListViewOperation)
+		/// with spsAddView, spsUpdateView or spsDeleteView, as the view's script does: an INSERT
+		/// with its values; an UPDATE or DELETE for each view the WHERE selects, by its ID, an
+		/// UPDATE with the view's values and the SET's in their place. Gives the number of views.
+		/// </summary>
+		private int WriteViews(SqlParser parsed, QueryParameterCollection parameters)
 		{
-			input.AH("name", column.GetExtraInfo("internalcolumnname"));
-			input.AH("value", value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
-			input.AH("format", column.GetDataType() + "");
+			SqlStatement statement = parsed.GetStatement();
+			if (parsed.GetInsert() != null)
+			{
+				int added = 0;
+				foreach (SqlCollection<SqlExpression> values in parsed.GetInsert().GetValues())
+				{
+					BuilderState input = new BuilderState();
+					for (int i = 0; i < statement.GetColumns().Size(); i++)
+					{
+						object value = Evaluate(values.Get(i), null, parameters);
+						input.AI(statement.GetColumns().Get(i).GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+					}
+					RunViewOperation("spsAddView", input, parsed, parameters);
+					added++;
+				}
+				return added;
+			}
+			List<BuilderState> rows = OperationRows(Array.Find(OperationViews, v => v[0] == "Views"), statement.GetCriteria(), parameters);
+			if (statement.GetCriteria() != null)
+			{
+				SqlExpression criteria = statement.GetCriteria();
+				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
+			}
+			foreach (BuilderState row in rows)
+			{
+				BuilderState input = new BuilderState();
+				input.DR(row);
+				if (parsed.GetUpdate() != null)
+				{
+					foreach (SqlColumn set in statement.GetColumns())
+					{
+						object value = Evaluate(set.GetValueExpr(), row, parameters);
+						input.AI(set.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+					}
+				}
+				RunViewOperation(parsed.GetUpdate() != null ? "spsUpdateView" : "spsDeleteView", input, parsed, parameters);
+			}
+			return rows.Count;
+		}
+
+		/// <summary>Runs the view operation (ListViewOperation) with the operation name and the inputs; gives the views it pushes.</summary>
+		private List<BuilderState> RunViewOperation(string operationName, BuilderState input, SqlParser parsed, QueryParameterCollection parameters)
+		{
+			PropertyBag inputs = new PropertyBag();
+			inputs.Item.DR(input);
+			inputs.AU("operationname", operationName);
+			return RunOperation(new ListViewOperation(), inputs, parsed, parameters);
+		}
+
+		/// <summary>A value of the statement under its column's name, as the list item operations read it (null as "").</summary>
+		private static void AddValue(PropertyBag input, ColumnInfo column, object value)
+		{
+			input.AU(column.GetColumnName(), value == null ? "" : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+		}
+
+		/// <summary>The inputs of a list item operation of the procedure map: the list (table).</summary>
+		private static PropertyBag WriteInputs(string table)
+		{
+			PropertyBag input = new PropertyBag();
+			input.AU("table", table);
+			return input;
+		}
+
+		/// <summary>
+		/// Runs an operation of the procedure map in the script runtime's context: the inputs, this
+		/// connection, the statement and its parameters as the context's values. Gives the items it pushes.
+		/// </summary>
+		private List<BuilderState> RunOperation(ConnectionCommandBase operation, PropertyBag inputs, SqlParser parsed, QueryParameterCollection parameters)
+		{
+			ProcedureRows rows = new ProcedureRows();
+			ExecutionContext context = new ExecutionContext(inputs, rows);
+			context.SetValue("connection", connection);
+			context.SetValue("query", parsed);
+			context.SetValue("parameters", parameters);
+			ExecutionContext.Run(operation, new BusItemCaller(context));
+			return rows.Rows;
 		}
 
 		/// <summary>The inputs of a list item operation: the list, the site and the connection's credentials, authentication, timeout and proxy.</summary>
@@ -209,13 +354,7 @@ namespace ODataProvider
 			input.AI("password", connection.GetConnectionProperty("Password") ?? "");
 			input.AI("edition", (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant());
 			input.AI("authscheme", connection.GetConnectionProperty("AuthScheme") ?? "NTLM");
-			input.AI("timeout", connection.GetIntProperty("Timeout", 60) + "");
-			string[] proxy = { "ProxyServer", "proxy_server", "ProxyPort", "proxy_port", "ProxyUser", "proxy_user", "ProxyPassword", "proxy_password", "ProxyAuthScheme", "proxy_authscheme" };
-			for (int i = 0; i < proxy.Length; i += 2)
-			{
-				string value = connection.GetConnectionProperty(proxy[i]);
-				if (!StringHelper.GD(value)) input.AI(proxy[i + 1], value);
-			}
+			ColumnProvider.c(input, connection);
 			return input;
 		}
 
@@ -400,7 +539,7 @@ namespace ODataProvider
 			new string[] { "Groups", "GROUPS.RSD", "UserName" },
 			new string[] { "Permissions", "PERMISSIONS.RSD", "ObjectName", "ObjectType", "ItemID" },
 			new string[] { "Attachments", "ATTACHMENTS.RSD", "List", "ItemID" },
-			new string[] { "Views", "VIEWS.RSD", "List", "ViewID" },
+			new string[] { "Views", "VIEWS.RSD", "List", "ViewID", "ID" },
 			new string[] { "Subsites", "SUBSITES.RSD" },
 			new string[] { "FileVersions", "FILEVERSIONS.RSD", "Library", "File" },
 		};
@@ -408,8 +547,9 @@ namespace ODataProvider
 		/// <summary>
 		/// The rows of a view its operation gives (ListUsers, ListRoles, ListGroupsActivity, ObjectPermissionsActivity, ListAttachmentsActivity,
 		/// ListViews, GetSubsite, ListFileVersions), run with the connection's settings and the inputs the WHERE gives; each row
-		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL;
-		/// a view's ID is its view id.
+		/// carries the inputs, as the WHERE names them. An attachment is named by the end of its URL.
+		/// The views are listed by the view operation (ListViewOperation, spsListViews), which gives
+		/// a view's ID as its list and view id (list|viewid).
 		/// </summary>
 		private List<BuilderState> OperationRows(string[] view, SqlExpression criteria, QueryParameterCollection parameters)
 		{
@@ -443,8 +583,8 @@ namespace ODataProvider
 			}
 			else
 			{
-				if (StringHelper.GD(input.Dk("List"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
-				new ListViews().Execute(args);
+				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();
 			foreach (BuilderState row in args.GetRows())
@@ -452,7 +592,6 @@ namespace ODataProvider
 				for (int i = 2; i < view.Length; i++) if (input.Dk(view[i]) != null) row.AI(view[i], input.Dk(view[i]));
 				string url = row.Dk("Url");
 				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
-				if (view[0] == "Views") row.AI("ID", row.Dk("ViewID"));
 				if (view[0] == "FileVersions") row.AI("ID", row.Dk("version"));
 				rows.Add(row);
 			}

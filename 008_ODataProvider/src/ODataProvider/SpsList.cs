@@ -1,6 +1,14 @@
 using System;
 using System.Data.SqlTypes;
 using EvdeFen.Sql;
+using ResultRow = ODataProvider.PropertyBag;
+using IRowBuilder = ODataProvider.ArgumentWrapper;
+using IOperation = ODataProvider.ConnectionCommandBase;
+using IResultHandler = ODataProvider.ScriptSource;
+using RequestContext = ODataProvider.CommandArguments;
+using ExceptionMessages = ODataProvider.ErrorFormatter;
+using ConnectorException = ODataProvider.CompileException;
+using MessageFormatter = ODataProvider.Localizer;
 namespace ODataProvider
 {
 	/// <summary>
@@ -132,7 +140,7 @@ namespace ODataProvider
 							columnNamesByKey.s(((string)internalName.ToLower()), names);
 							dataTypesByKey.s(((string)internalName.ToLower()), dataTypes);
 						}
-						RequestData.AI("internalname#", internalName);
+						RequestData.SetValue("internalname#", internalName);
 					}
 				}
 				catch (Exception ex)
@@ -546,7 +554,7 @@ namespace ODataProvider
 				/// Get Column Names.
 				String columnList = this.StateStore.a(this.Query.GetStatement()).ToLower();
 				///Get all of the columns from the query.
-				ItemList2<string> queryColumns = StringHelper.Wf(StringHelper.G(columnList,","));
+				ItemCollection<string> queryColumns = StringHelper.Wf(StringHelper.G(columnList,","));
 				try
 				{
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
@@ -560,14 +568,14 @@ namespace ODataProvider
 						{
 							if ((context.GetVariable(columnName) != null))
 							{
-								RequestData.AI("name#", column.GetExtraInfo("internalcolumnname"));
-								RequestData.AI("value#", context.GetVariable(columnName));
-								RequestData.AI("format#", "" + column.GetDataType());
+								RequestData.SetValue("name#", column.GetExtraInfo("internalcolumnname"));
+								RequestData.SetValue("value#", context.GetVariable(columnName));
+								RequestData.SetValue("format#", "" + column.GetDataType());
 							}
 							else if ((queryColumns.IndexOf(columnName.ToLower()) != -1)){
-								RequestData.AI("name#", column.GetExtraInfo("internalcolumnname"));
-								RequestData.AI("value#", "");
-								RequestData.AI("format#", "" + column.GetDataType());
+								RequestData.SetValue("name#", column.GetExtraInfo("internalcolumnname"));
+								RequestData.SetValue("value#", "");
+								RequestData.SetValue("format#", "" + column.GetDataType());
 							}
 						}
 						else if ((column.GetIsKey() && (!columnName.Equals("FileRef"))))
@@ -1024,7 +1032,7 @@ namespace ODataProvider
             {
                 Items.Add(c);
             }
-            public ItemList2<BuilderState> Items = new ItemList2<BuilderState>();
+            public ItemCollection<BuilderState> Items = new ItemCollection<BuilderState>();
         }
         private sealed class RoleMemberReader : IResultHandler
         {
