@@ -10,8 +10,6 @@ namespace RssDataProvider
     /// <summary>A view a data-access layer holds by name.</summary>
     internal sealed class ViewEntry
     {
-        public string Name;
-        public ColumnInfo[] Columns;
     }
 
     /// <summary>The file a delimited layer writes: NeedsCreate when it is not there, Create makes it (and its folder).</summary>

@@ -40,13 +40,9 @@ namespace RssDataProvider
         void E(string certificateStore);
     }
 
-    /// <summary>The firewall a connection goes through (type, host, port, user, password).</summary>
+    /// <summary>The firewall a connection goes through, handed on to the data connection (nothing sets one here).</summary>
     internal sealed class ConnectionContext : ICloneable
     {
-        public int Type;
-        public string Host = "", User = "", Password = "";
-        public int Port;
-
         public object Clone() => MemberwiseClone();
     }
 
