@@ -1086,6 +1086,8 @@ namespace ODataProvider
 			handler.SetListener(this);
 			try { handler.ExecuteMethod(StringHelper.GD(method) ? "get" : method.ToLower()); }
 			finally { handler.Reset(); }
+			ByteStream file = handler.GetRequest().ResponseFile;
+			if (file != null) using (file) file.gI(this.body.ToArray(), 0, (int)this.body.Length);
 			return this.body.ToArray();
 		}
 

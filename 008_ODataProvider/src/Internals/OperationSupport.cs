@@ -58,9 +58,21 @@ namespace ODataProvider
 		}
 	}
 
-	/// <summary>The server certificate check of an operation: its sslcert input names the certificate to take.</summary>
-	internal static class CertificateFilter
+	/// <summary>
+	/// The server certificate check of an operation: its sslcert input names the certificate to take.
+	/// Also the base of the HTTP operations (HttpGetCommand, HttpPostCommand): q runs the request
+	/// (ProcessRequest) on the arguments, kept in N.
+	/// </summary>
+	internal abstract class CertificateFilter
 	{
+		/// <summary>The arguments of the running request.</summary>
+		protected internal CommandArguments N;
+
+		/// <summary>Runs the request on the arguments.</summary>
+		public void q(CommandArguments args) { this.ProcessRequest(args); }
+
+		protected abstract void ProcessRequest(CommandArguments args);
+
 		/// <summary>
 		/// Whether the server certificate is taken: "*" takes any; TRUSTED (or none) keeps the
 		/// platform's answer; else the certificate must be the one given as PEM or base64, or match
@@ -94,6 +106,9 @@ namespace ODataProvider
 	{
 		/// <summary>The description elements of the inputs common to the alias's operations (none beyond the schemas the operations add).</summary>
 		public static string a(string alias) { return ""; }
+
+		/// <summary>The description elements of a part of the alias's inputs (header:*, cookie:*): none beyond the schemas the operations add.</summary>
+		public static string a(string alias, string part) { return ""; }
 
 		public static string build(string alias) { return a(alias); }
 	}

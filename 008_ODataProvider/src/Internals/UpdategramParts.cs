@@ -253,7 +253,7 @@ namespace ODataProvider
 	/// runtime's BusItemCaller keeps them in its ExecutionContext (and overrides the readable
 	/// members, which the short names stand for).
 	/// </summary>
-	internal class CommandArguments
+	internal partial class CommandArguments
 	{
 		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 

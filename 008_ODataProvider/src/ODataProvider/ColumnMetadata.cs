@@ -187,6 +187,9 @@ internal class ColumnMetadata {
   /// </summary>
   public StringDictionary<String, ColumnMetadata> NavigationTargets = null;
 
+  /// <summary>Whether the column takes its value from the WHERE (other:reflectvalue).</summary>
+  public bool L = false;
+
   /**
    * Constructs a new ColumnInfo instance.
    */

@@ -27,6 +27,14 @@ namespace ODataProvider
 			return new DateTimeParser(parsed);
 		}
 
+		/// <summary>Reads a date and time given in UTC (the server's) as the time in the zone (a zone id; as read when empty).</summary>
+		public static DateTimeParser xy(string text, string timeZone)
+		{
+			DateTimeParser parsed = N(text, false, true);
+			if (string.IsNullOrEmpty(timeZone)) return parsed;
+			return new DateTimeParser(TimeZoneInfo.ConvertTimeFromUtc(DateTime.SpecifyKind(parsed.value, DateTimeKind.Utc), TimeZoneInfo.FindSystemTimeZoneById(timeZone)));
+		}
+
 		/// <summary>The value.</summary>
 		public DateTime GetValue() { return this.value; }
 

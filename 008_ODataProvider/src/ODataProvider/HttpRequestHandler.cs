@@ -97,6 +97,9 @@ namespace ODataProvider {
       Execute("get");
     }
 
+    /// <summary>The request this handler sends.</summary>
+    internal HttpRequest GetRequest() { return request; }
+
     public void ExecuteMethod(string method) {
       Execute(method);
     }
