@@ -84,3 +84,76 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>The pages of a query's rows, read one after another (QueryChain runs several in a row).</summary>
+	internal interface IPageProvider
+	{
+		ValueList<BuilderState> ReadPage();
+		string GetNextToken();
+		ValueList<BuilderState> GetRows();
+		ColumnResolver GetRowValues();
+		bool HasMorePages();
+		void Close();
+		void AddNextToken(string token);
+	}
+
+	/// <summary>The page provider the OData query hands the next page's link to.</summary>
+	internal abstract class ILinkSink
+	{
+		/// <summary>Takes the link (or paging token) of the next page.</summary>
+		public abstract void Ln(string link);
+	}
+
+	/// <summary>
+	/// A page provider that pages by offset: the query hands it the page size, whether one page
+	/// is all, and the next offset token ("cdataoffset=N"). None stands in the first commit, so
+	/// nothing is one and a continuation token of one cannot be read.
+	/// </summary>
+	internal abstract class ITokenReceiver : ILinkSink
+	{
+		/// <summary>Whether a single page is read.</summary>
+		public abstract void m(bool singlePage);
+
+		/// <summary>The page size.</summary>
+		public abstract void u(int pageSize);
+
+		/// <summary>The skip offset of a continuation token (the page size goes to size[0]): refused, as no offset-paging provider is here.</summary>
+		public static int a(string token, int[] size)
+		{
+			throw new ClientException("The continuation token " + token + " needs an offset-paging provider, which is not here.");
+		}
+	}
+
+	internal static partial class ColumnProvider
+	{
+		/// <summary>The count of a count-only answer under the SELECT's COUNT column (its alias, else its name).</summary>
+		public static void tu(BuilderState result, SqlCollection<SqlColumn> columns)
+		{
+			string count = result.Dk("count");
+			if (StringHelper.GD(count) || columns == null) return;
+			foreach (SqlColumn column in columns)
+			{
+				if (column is SqlFormulaColumn && string.Equals(column.GetColumnName(), "COUNT", StringComparison.OrdinalIgnoreCase))
+					result.AI(StringHelper.GD(column.GetAlias()) ? column.GetColumnName() : column.GetAlias(), count);
+			}
+		}
+	}
+
+	internal static partial class ConnectionExtensions2
+	{
+		/// <summary>GetIntProperty under the name the OData query calls it.</summary>
+		public static int O(this SharePointConnection2 connection, string name, int defaultValue) { return connection.GetIntProperty(name, defaultValue); }
+
+		/// <summary>Replaces the text from start to end (exclusive) with the text.</summary>
+		public static CamlStringBuilder a(this CamlStringBuilder builder, int start, int end, string text)
+		{
+			string value = builder.ToString();
+			value = value.Substring(0, start) + text + value.Substring(Math.Min(end, value.Length));
+			builder.V(0);
+			builder.vQ(value);
+			return builder;
+		}
+	}
+}
