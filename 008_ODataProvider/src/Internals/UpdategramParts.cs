@@ -305,6 +305,7 @@ namespace ODataProvider
 		{
 			object service = this.GetContextProperty(name);
 			if (service == null && string.Equals(name, "file.service", StringComparison.OrdinalIgnoreCase)) service = new FileService();
+			if (service == null && string.Equals(name, "language.service", StringComparison.OrdinalIgnoreCase)) service = new CPI(this);
 			return service;
 		}
 
