@@ -19,6 +19,16 @@ namespace ODataProvider
 			return null;
 		}
 
+		/// <summary>The table of the connection (also among its views when asked); null (or, strict, an error) when it has none of the name.</summary>
+		public static TableInfo t(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeViews)
+		{
+			TableInfo[] tables = connection.GetTables(catalog, schema, table);
+			if ((tables == null || tables.Length == 0) && includeViews) tables = connection.GetViews(catalog, schema, table);
+			if (tables != null && tables.Length > 0) return tables[0];
+			if (strict) throw new CompileException("SQL Exception", "The table " + table + " does not exist.");
+			return null;
+		}
+
 		/// <summary>The columns of the table, found by name.</summary>
 		public static ColumnResolver Y(IDataConnection connection, string catalog, string schema, string table) { return new ColumnResolver(connection.GetColumns(catalog, schema, table)); }
 
