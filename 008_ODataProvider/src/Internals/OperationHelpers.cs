@@ -49,6 +49,9 @@ namespace ODataProvider
 		/// <summary>The text as a whole number, or the default.</summary>
 		public static long sU(string text, long defaultValue) { long value; return long.TryParse(text, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : defaultValue; }
 
+		/// <summary>The texts as a list.</summary>
+		public static ValueList<string> WG(string[] texts) { return new ValueList<string>(texts ?? new string[0]); }
+
 		/// <summary>The parts of the text between the separators.</summary>
 		public static string[] G(string text, string separator) { return Split(text, separator); }
 
@@ -81,6 +84,9 @@ namespace ODataProvider
 		public static EvdeFen.Sql.ColumnInfo[] GetColumns(SharePointConnection2 connection, string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
 
 		public static EvdeFen.Sql.ColumnInfo[] n(SharePointConnection2 connection, string catalog, string schema, string table) { return connection.GetColumns(catalog, schema, table); }
+
+		/// <summary>The columns of the table of the connection the arguments run on, found by name.</summary>
+		public static ColumnResolver l(CommandArguments args, string table) { return B(args, null, null, table); }
 
 		/// <summary>The connection's request settings an operation takes: its timeout and proxy.</summary>
 		public static void c(BuilderState properties, SharePointConnection2 connection)
