@@ -8,7 +8,8 @@ namespace ODataProvider
 	/// <summary>
 	/// A value met while a query is evaluated on the client: a column value, a computed result or a
 	/// truth value of a condition. Cx is the value, CU whether it is SQL NULL, CE(other) the
-	/// ordering against another value, CE() the column type code of the value (-99: none).
+	/// ordering against another value, Cg() the column type code of the value (-99: none), CE()
+	/// its scale (-99: none).
 	/// </summary>
 	internal interface CriteriaValue
 	{
@@ -17,6 +18,8 @@ namespace ODataProvider
 		bool CU();
 
 		int CE(CriteriaValue other);
+
+		int Cg();
 
 		int CE();
 	}
@@ -31,7 +34,7 @@ namespace ODataProvider
 		public static int CompareTo(this CriteriaValue value, CriteriaValue other) { return value.CE(other); }
 
 		/// <summary>The type code of the value; the date types (DATE, TIME, TIMESTAMP) tell how a date is read.</summary>
-		public static int GetDateKind(this CriteriaValue value) { return value.CE(); }
+		public static int GetDateKind(this CriteriaValue value) { return value.Cg(); }
 	}
 
 	/// <summary>
@@ -45,22 +48,46 @@ namespace ODataProvider
 
 		private int dataType;
 
+		private int scale;
+
 		public EvaluatedResult(object value) : this(value, -99)
 		{
 		}
 
-		public EvaluatedResult(object value, int dataType)
+		public EvaluatedResult(object value, int dataType) : this(value, dataType, -99)
+		{
+		}
+
+		public EvaluatedResult(object value, int dataType, int scale)
 		{
 			if (value is DateTimeParser) value = ((DateTimeParser)value).GetValue();
 			this.value = (value is DBNull) ? null : value;
 			this.dataType = dataType;
+			this.scale = scale;
 		}
 
 		public virtual object Cx() { return this.value; }
 
 		public virtual bool CU() { return this.value == null; }
 
-		public virtual int CE() { return this.dataType; }
+		public virtual int Cg() { return this.dataType; }
+
+		public virtual int CE() { return this.scale; }
+
+		/// <summary>Equal values hash alike (numbers by their decimal value, text ignoring case).</summary>
+		public override int GetHashCode()
+		{
+			if (this.value == null) return 0;
+			if (IsNumber(this.value)) return (this.value is double || this.value is float) ? Convert.ToDouble(this.value).GetHashCode() : Convert.ToDecimal(this.value).GetHashCode();
+			if (this.value is string) return ((string)this.value).ToLowerInvariant().GetHashCode();
+			return this.value.GetHashCode();
+		}
+
+		public override bool Equals(object obj)
+		{
+			CriteriaValue other = obj as CriteriaValue;
+			return other != null && this.CU() == other.CU() && this.CE(other) == 0;
+		}
 
 		public virtual int CE(CriteriaValue other)
 		{
@@ -225,13 +252,13 @@ namespace ODataProvider
 	/// A named key: keys of one name are one key; a key sorts by its name (ordinal, case
 	/// ignored) against other named keys and after keys of other kinds.
 	/// </summary>
-	internal class NamedNode : IGroupKey
+	internal class NamedNode : IGroupKey, ConditionNode
 	{
 		private string name;
 
-		private NamedNode parent;
+		private ConditionNode parent;
 
-		public NamedNode(string name, NamedNode parent)
+		public NamedNode(string name, ConditionNode parent)
 		{
 			this.name = name;
 			this.parent = parent;
@@ -239,7 +266,13 @@ namespace ODataProvider
 
 		public string GetName() { return this.name; }
 
-		public NamedNode GetParent() { return this.parent; }
+		public ConditionNode GetParent() { return this.parent; }
+
+		/// <summary>The alias of the table the node reads (null: none).</summary>
+		public virtual string GetAlias2() { return null; }
+
+		/// <summary>The node's value on a row; a bare named node has none (NULL).</summary>
+		public virtual CriteriaValue CD(EvalContext row) { return CriteriaOutcome.Null; }
 
 		public virtual int CompareKey(IComparableKey other)
 		{
@@ -267,9 +300,21 @@ namespace ODataProvider
 		int GetRowId();
 
 		int GetSourceId();
+
+		/// <summary>The row's number (the key rows of one group share).</summary>
+		int IE();
+
+		/// <summary>Adds a value at the end of the row.</summary>
+		void CR(CriteriaValue value);
+
+		/// <summary>The value at the position.</summary>
+		CriteriaValue Cy(int index);
 	}
 
-	/// <summary>A row of values of a fixed width (the slots start NULL).</summary>
+	/// <summary>
+	/// A row of values (the size is the room it starts with); rows of equal values hash alike, so
+	/// a row of key values finds the rows of its key.
+	/// </summary>
 	internal class RowBase : List<CriteriaValue>, EvalContext
 	{
 		private static int rowCount;
@@ -284,7 +329,6 @@ namespace ODataProvider
 
 		public RowBase(int size, int sourceId) : base(size)
 		{
-			for (int i = 0; i < size; i++) this.Add(CriteriaOutcome.Null);
 			this.rowId = System.Threading.Interlocked.Increment(ref rowCount);
 			this.sourceId = sourceId;
 		}
@@ -292,6 +336,100 @@ namespace ODataProvider
 		public int GetRowId() { return this.rowId; }
 
 		public int GetSourceId() { return this.sourceId; }
+
+		public int IE() { return this.rowId; }
+
+		public void CR(CriteriaValue value) { this.Add(value); }
+
+		public CriteriaValue Cy(int index) { return this[index]; }
+
+		public override int GetHashCode()
+		{
+			int hash = 17;
+			foreach (CriteriaValue value in this) hash = hash * 31 + (value == null ? 0 : value.GetHashCode());
+			return hash;
+		}
+	}
+
+	/// <summary>The row under the name the join and DISTINCT code make it by.</summary>
+	internal class CGt : RowBase
+	{
+		public CGt(int size) : base(size)
+		{
+		}
+	}
+
+	/// <summary>
+	/// Values made for a column type: q the NULL of a type, h a value converted to a type and
+	/// scale (so the two sides of a join key compare alike).
+	/// </summary>
+	internal static class CGQ
+	{
+		public static CriteriaValue q(int dataType) { return new EvaluatedResult(null, dataType); }
+
+		public static CriteriaValue h(CriteriaValue value, int dataType, int scale)
+		{
+			if (value == null || value.CU()) return new EvaluatedResult(null, dataType, scale);
+			object v = value.Cx();
+			System.Globalization.CultureInfo invariant = System.Globalization.CultureInfo.InvariantCulture;
+			try
+			{
+				switch (dataType)
+				{
+					case ColumnInfo.DATA_TYPE_BOOLEAN: v = v is bool ? v : (EvaluatedResult.IsNumber(v) ? (object)(Convert.ToDecimal(v) != 0m) : StringHelper.sh(Convert.ToString(v, invariant), false)); break;
+					case ColumnInfo.DATA_TYPE_TINYINT:
+					case ColumnInfo.DATA_TYPE_SMALLINT:
+					case ColumnInfo.DATA_TYPE_INTEGER:
+					case ColumnInfo.DATA_TYPE_BIGINT: v = Convert.ToInt64(v, invariant); break;
+					case ColumnInfo.DATA_TYPE_DECIMAL: v = scale >= 0 ? Math.Round(Convert.ToDecimal(v, invariant), Math.Min(scale, 28)) : Convert.ToDecimal(v, invariant); break;
+					case ColumnInfo.DATA_TYPE_DOUBLE:
+					case ColumnInfo.DATA_TYPE_FLOAT: v = Convert.ToDouble(v, invariant); break;
+					case ColumnInfo.DATA_TYPE_DATE:
+					case ColumnInfo.DATA_TYPE_TIME:
+					case ColumnInfo.DATA_TYPE_TIMESTAMP: v = v is DateTime ? v : Convert.ToDateTime(v, invariant); break;
+					case ColumnInfo.DATA_TYPE_VARCHAR: v = Convert.ToString(v, invariant); break;
+				}
+			}
+			catch (FormatException)
+			{
+			}
+			catch (InvalidCastException)
+			{
+			}
+			return new EvaluatedResult(v, dataType, scale);
+		}
+	}
+
+	/// <summary>The rows of one join key: read from the start again with Rewind, one by one with MoveNextRow.</summary>
+	internal interface IRowCollection
+	{
+		int Count { get; }
+
+		CriteriaValue Cy(int index);
+
+		void Clear();
+
+		void Rewind();
+
+		EvalContext MoveNextRow();
+
+		void AddRow(EvalContext row);
+
+		void AddValue(CriteriaValue value);
+	}
+
+	/// <summary>The rows of the inner side of a join by their key: Locate finds the rows of an outer row's key.</summary>
+	internal interface IRowMatcher
+	{
+		void Insert(EvalContext row);
+
+		void Locate(EvalContext row);
+
+		EvalContext CurrentRow();
+
+		void ClearAll();
+
+		int RowCount();
 	}
 
 	/// <summary>A string-keyed (or other) map read by Get, written by Put, counted by Size.</summary>
@@ -310,11 +448,39 @@ namespace ODataProvider
 		public static ColumnEnumerator<T> Enumerate<T>(this ValueList<T> list) { return new ColumnEnumerator<T>(list); }
 	}
 
-	/// <summary>A node of the client-side evaluation: the name and table alias it is cached under.</summary>
+	/// <summary>
+	/// A node of the client-side evaluation: the name and table alias it is cached under, and its
+	/// value on a row (CD).
+	/// </summary>
 	internal interface ConditionNode
 	{
 		string GetName();
 
 		string GetAlias2();
+
+		CriteriaValue CD(EvalContext row);
+	}
+
+	/// <summary>
+	/// A column of a table as a node: its value on a row is the row's value at the column's
+	/// position.
+	/// </summary>
+	internal class ColumnOperand : NamedNode
+	{
+		private SqlTable table;
+
+		private int position;
+
+		public ColumnOperand(string name, SqlTable table, int position) : base(name, null)
+		{
+			this.table = table;
+			this.position = position;
+		}
+
+		public SqlTable GetTable() { return this.table; }
+
+		public override string GetAlias2() { return this.table == null ? null : this.table.GetAlias(); }
+
+		public override CriteriaValue CD(EvalContext row) { return row.Cy(this.position); }
 	}
 }

@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using EvdeFen.Sql;
 using System.Numerics;
 using System.Runtime.CompilerServices;
-using CData = System.Data.CData;
+using CData = EvdeFen;
 using Vn = System.Type;
 namespace ODataProvider
 {

@@ -13,5 +13,14 @@ namespace ODataProvider
 		public OrderedStore(IComparer<TKey> comparer) : base(comparer)
 		{
 		}
+
+		/// <summary>The number of entries.</summary>
+		public int a() { return this.Count; }
+
+		/// <summary>The value of the key.</summary>
+		public TValue HA(TKey key) { return this.Lookup(key); }
+
+		/// <summary>Adds or replaces the key's value.</summary>
+		public void EA(TKey key, TValue value) { this[key] = value; }
 	}
 }

@@ -33,9 +33,9 @@ namespace ODataProvider {
         public EvalContext NextRow() {
             if (rowIndex != null)
                 return rowIndex.CurrentRow();
-            if (position + 1 > G())
+            if (position + 1 > this.G())
                 return null;
-            return Cy(position++);
+            return this.Cy(position++);
         }
 
         /// <summary>
@@ -49,7 +49,7 @@ namespace ODataProvider {
                 return rowIndex.RowCount() < batchSize;
             }
             Add(o);
-            return G() < batchSize;
+            return this.G() < batchSize;
         }
 
         public void SetBatchSize(int o) {
@@ -59,10 +59,10 @@ namespace ODataProvider {
         }
 
         public int CountRows() {
-            return (rowIndex != null) ? rowIndex.RowCount() : G();
+            return (rowIndex != null) ? rowIndex.RowCount() : this.G();
         }
 
-        public override void Clear() {
+        public new void Clear() {
             if (rowIndex != null) {
                 rowIndex.ClearAll();
             }
@@ -203,10 +203,10 @@ namespace ODataProvider {
                 if (!p4) {
                     // The new key object becomes the bucket; later rows with the same hash are
                     // added to it.
-                    O(p3, p2);
+                    this.O(p3, p2);
                 }
                 else {
-                    p2 = e(p3);
+                    p2 = this.e(p3);
                 }
                 p2.AddRow(p);
                 count++;
@@ -220,7 +220,7 @@ namespace ODataProvider {
                 int p3 = p2.GetHashCode();
                 bool p4 = ContainsKey(p3);
                 if (p4) {
-                    current = e(p3);
+                    current = this.e(p3);
                     current.Rewind();
                 }
                 else {

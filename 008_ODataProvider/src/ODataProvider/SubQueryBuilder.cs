@@ -2,7 +2,7 @@ namespace ODataProvider {
     using System;
     using EvdeFen.Sql;
     
-    abstract class SubQueryBuilder<T> : Cto<T> {
+    abstract class SubQueryBuilder<T> : DelegatingVisitor<T> {
         private ValueList<CtQ<T>> details = new ValueList<CtQ<T>>();
         private SqlStatement statement;
         private T weAreA;
