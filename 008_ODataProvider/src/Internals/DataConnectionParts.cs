@@ -388,13 +388,13 @@ namespace ODataProvider
 	/// The query evaluation of a connection: which statements its data access runs itself. A query
 	/// on the connection's own tables runs there; the engine evaluates the rest.
 	/// </summary>
-	internal class QueryEvaluatorBase : IQueryEvaluation
+	internal partial class QueryEvaluatorBase : IQueryEvaluation
 	{
 		protected IDataConnection connection;
 
 		public virtual IQueryEvaluationResult CanExecute(SQLQuery query)
 		{
-			return new QueryEvaluationResult(query);
+			return this.Walk(query);
 		}
 
 		public IDataConnection GetConnection() { return connection; }
