@@ -134,3 +134,32 @@ namespace ODataProvider
 		}
 	}
 }
+
+namespace ODataProvider
+{
+	/// <summary>
+	/// Makes the columns of a table from its schema rows (ColumnName, DataType or TypeName,
+	/// ColumnSize or Length): one column a row, in the rows' order.
+	/// </summary>
+	internal sealed class ColumnInfoBuilder
+	{
+		public ColumnInfoBuilder(SharePointConnection2 connection, object options)
+		{
+		}
+
+		/// <summary>The columns of the rows under the table's name (the flag the caller passes changes nothing here).</summary>
+		public EvdeFen.Sql.ColumnInfo[] O(string tableName, ValueList<BuilderState> rows, bool flag)
+		{
+			EvdeFen.Sql.ColumnInfo[] columns = new EvdeFen.Sql.ColumnInfo[rows.Count];
+			for (int i = 0; i < rows.Count; i++)
+			{
+				BuilderState row = rows[i];
+				string name = row.Dk("ColumnName") ?? row.Dk("BaseColumnName");
+				int dataType = TypeNameMapper.Code(row.Dk("DataType") ?? row.Dk("TypeName"));
+				int size = StringHelper.ss(row.Dk("ColumnSize") ?? row.Dk("Length"), 2000);
+				columns[i] = new EvdeFen.Sql.ColumnInfo(tableName, tableName, name, name, dataType, size);
+			}
+			return columns;
+		}
+	}
+}

@@ -52,6 +52,9 @@ namespace ODataProvider
 		}
 
 		/// <summary>Whether the table alias (any table when null) has a column of the name.</summary>
+		/// <summary>The index of the column by table alias, name and alias (FindColumnIndex under its caller's name).</summary>
+		public int j(string tableAlias, string name, string alias) { return this.FindColumnIndex(tableAlias, name, alias); }
+
 		public bool HasColumn(string tableAlias, string name) { return this.FindColumnIndex(tableAlias, name, null) >= 0; }
 
 		/// <summary>An extra property of the column of the name (internalcolumnname, ...), or null.</summary>
