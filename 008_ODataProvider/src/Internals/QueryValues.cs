@@ -274,6 +274,14 @@ namespace ODataProvider
 		/// <summary>The node's value on a row; a bare named node has none (NULL).</summary>
 		public virtual CriteriaValue CD(EvalContext row) { return CriteriaOutcome.Null; }
 
+		/// <summary>A named node reads its value from the row, so it is not fixed.</summary>
+		public virtual bool CI() { return false; }
+
+		/// <summary>A named node has nothing to bind.</summary>
+		public virtual void CQ(BindContext context) { }
+
+		public virtual CriteriaValue Cv(EvalContext row) { return this.CD(row); }
+
 		public virtual int CompareKey(IComparableKey other)
 		{
 			if (other == null) return 1;
@@ -446,6 +454,9 @@ namespace ODataProvider
 	{
 		/// <summary>Steps through the list's entries.</summary>
 		public static ColumnEnumerator<T> Enumerate<T>(this ValueList<T> list) { return new ColumnEnumerator<T>(list); }
+
+		/// <summary>Puts the value at the index.</summary>
+		public static void Set<T>(this ValueList<T> list, int index, T value) { list[index] = value; }
 	}
 
 	/// <summary>
@@ -459,6 +470,15 @@ namespace ODataProvider
 		string GetAlias2();
 
 		CriteriaValue CD(EvalContext row);
+
+		/// <summary>Whether the node's value is fixed (the same on every row).</summary>
+		bool CI();
+
+		/// <summary>Binds the node to the statement's tables.</summary>
+		void CQ(BindContext context);
+
+		/// <summary>The node's value a group gives (the row's own value where nothing groups).</summary>
+		CriteriaValue Cv(EvalContext row);
 	}
 
 	/// <summary>

@@ -16,11 +16,11 @@ internal abstract class FormulaColumnBase : ExpressionBase {
     protected abstract CriteriaValue EvaluateOrNull(EvalContext a);
 
     internal FormulaColumnBase(SqlFormulaColumn b, string c, ConditionNode d) : base(c, d) {
-        Formula(b);
+        CL(b);
     }
 
-    protected override ColumnInfo ResolveColumnInfo(int b, int c) {
-        ColumnInfo d = columnInfo != null ? columnInfo : DefaultColumnInfo(b);
+    protected override ColumnInfo gS(int b, int c) {
+        ColumnInfo d = columnInfo != null ? columnInfo : a(b);
         return d;
     }
 
@@ -28,8 +28,8 @@ internal abstract class FormulaColumnBase : ExpressionBase {
     /// A null old child appends the new one; otherwise only the first child with the same reference
     /// is replaced, and nothing happens if none matches.
     /// </summary>
-    public override void ReplaceChild(ChildNode b, ChildNode c) {
-        ValueList<ChildNode> d = GetChildren();
+    public override void gv(ChildNode b, ChildNode c) {
+        ValueList<ChildNode> d = CC();
         bool e = b == null;
         if (e) {
             d.Add(c);
@@ -49,7 +49,7 @@ internal abstract class FormulaColumnBase : ExpressionBase {
     /// <summary>
     /// Children are created lazily, so this never returns null.
     /// </summary>
-    public override ValueList<ChildNode> GetChildren() {
+    public override ValueList<ChildNode> CC() {
         bool b = children == null;
         if (b) {
             children = new ValueList<ChildNode>();
@@ -59,9 +59,9 @@ internal abstract class FormulaColumnBase : ExpressionBase {
         return c;
     }
 
-    public override bool AreChildrenConstant() {
-        foreach (ChildNode a in GetChildren()) {
-            bool b = a.AreChildrenConstant();
+    public override bool CI() {
+        foreach (ChildNode a in CC()) {
+            bool b = a.CI();
             if (!b) {
                 return false;
             }
@@ -70,16 +70,16 @@ internal abstract class FormulaColumnBase : ExpressionBase {
         return true;
     }
 
-    public override void BindColumn(BindContext a) {
+    public override void CQ(BindContext a) {
         columnInfo = CreateColumnInfo(a);
     }
 
-    protected override CriteriaValue EvaluateFirst(EvalContext a) {
+    protected override CriteriaValue Co(EvalContext a) {
         CriteriaValue b = EvaluateDefault(a);
         return b;
     }
 
-    public override CriteriaValue EvaluateWithFallback(EvalContext a) {
+    public override CriteriaValue Cv(EvalContext a) {
         CriteriaValue b = EvaluateOrNull(a);
         return b;
     }
