@@ -78,6 +78,8 @@ namespace ODataProvider
 
 		private SqlFormulaColumn formula;
 
+		private ValueList<object> sqlChildren = new ValueList<object>();
+
 		protected ExpressionBase(string name, ConditionNode parent) : base(name, parent)
 		{
 		}
@@ -100,6 +102,26 @@ namespace ODataProvider
 		}
 
 		public virtual ValueList<ChildNode> CC() { return this.children; }
+
+		/// <summary>Adds a part of the statement (expression, order item) the node is made of; its node comes as a child (gv).</summary>
+		protected void AddChild(object element) { this.sqlChildren.Add(element); }
+
+		/// <summary>The parts of the statement the node is made of.</summary>
+		public ValueList<object> GetSqlChildren() { return this.sqlChildren; }
+
+		/// <summary>A node needs every row when one of its children does.</summary>
+		public override bool NeedsFullScan()
+		{
+			foreach (ChildNode child in this.CC()) if (child is NamedNode && ((NamedNode)child).NeedsFullScan()) return true;
+			return false;
+		}
+
+		/// <summary>A node reads a join's table alias when one of its children does.</summary>
+		public override bool HasAlias()
+		{
+			foreach (ChildNode child in this.CC()) if (child is NamedNode && ((NamedNode)child).HasAlias()) return true;
+			return false;
+		}
 
 		/// <summary>Whether the value is fixed: every child's is.</summary>
 		public override bool CI()

@@ -282,6 +282,21 @@ namespace ODataProvider
 
 		public virtual CriteriaValue Cv(EvalContext row) { return this.CD(row); }
 
+		private int valueType = -99;
+
+		public int GetValueType() { return this.valueType; }
+
+		protected void SetValueType(int dataType) { this.valueType = dataType; }
+
+		/// <summary>Whether the node stands on one operand (NOT).</summary>
+		public virtual bool IsSingleOperand() { return false; }
+
+		/// <summary>Whether the node must see every row of its table (no filter can be sent for it).</summary>
+		public virtual bool NeedsFullScan() { return false; }
+
+		/// <summary>Whether the node reads a table alias of a join.</summary>
+		public virtual bool HasAlias() { return this.GetAlias2() != null; }
+
 		public virtual int CompareKey(IComparableKey other)
 		{
 			if (other == null) return 1;
@@ -479,6 +494,14 @@ namespace ODataProvider
 
 		/// <summary>The node's value a group gives (the row's own value where nothing groups).</summary>
 		CriteriaValue Cv(EvalContext row);
+
+		/// <summary>The column type code of the node's value (-99: not known).</summary>
+		int GetValueType();
+	}
+
+	/// <summary>A condition of the WHERE clause as the pushdown sees it.</summary>
+	internal interface ConditionBase
+	{
 	}
 
 	/// <summary>

@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 using ODataProvider;
 namespace ODataProvider
 {
-	internal class NotCondition : UnaryCondition, ConditionNode, ConditionBase
+	internal class NotCondition : WrappedExpression, ConditionNode, ConditionBase
 	{
 		private bool requiresFullScan;
 
@@ -31,10 +31,10 @@ namespace ODataProvider
 			return result;
 		}
 
-		public override void ApplyOrdering(BindContext context)
+		public override void CQ(BindContext context)
 		{
-			base.ApplyOrdering(context);
-			ConditionNode operand = this.GetOperand();
+			base.CQ(context);
+			ConditionNode operand = this.GetChild();
 			if (operand != null)
 			{
 				// NOT takes the value type of its operand after the base has applied ordering.
