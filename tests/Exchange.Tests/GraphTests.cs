@@ -81,6 +81,20 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
+		public void SendMailPostsTheRecipientsAsAJsonArray() {
+			List<string> bodies = new List<string>();
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata } : new[] { "application/json", "" })) {
+				graph.Bodies = bodies;
+				Rows(Open(graph.Url), "EXEC SendMail @Subject = 'Hi', @Content = 'Hello', @ToRecipients = 'kim@example.test;lee@example.test'");
+
+				Assert.Equal("POST me/sendMail", graph.Requests[graph.Requests.Count - 1]);
+				string body = bodies[bodies.Count - 1];
+				Assert.Contains("\"ToRecipients\": [{ \"emailAddress\": { \"address\" : \"kim@example.test\" } },{ \"emailAddress\": { \"address\" : \"lee@example.test\" } }]", body);
+				Assert.DoesNotContain(",]", body);
+			}
+		}
+
+		[Fact]
 		public void TheMessageOfAGraphErrorIsTheErrorOfTheQuery() {
 			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }
 				: new[] { "application/json", "{\"error\":{\"code\":\"BadRequest\",\"message\":\"Invalid filter clause\"}}", "400" })) {

@@ -40,6 +40,14 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
+		public void SysProceduresListsTheProceduresExecRuns() {
+			List<Dictionary<string, object>> procedures = Rows(PublicClassTests.Execute("http://127.0.0.1:9/", "SELECT * FROM sys_procedures"));
+			Assert.Contains(procedures, p => (string)p["ProcedureName"] == "SENDMAIL");
+			Assert.Single(procedures, p => (string)p["ProcedureName"] == "TESTCONNECTION");
+			Assert.Single(Rows(PublicClassTests.Execute("http://127.0.0.1:9/", "SELECT * FROM sys_procedures WHERE ProcedureName = 'MoveMail'")));
+		}
+
+		[Fact]
 		public void AnUnknownColumnOfAMetadataTableIsRefused() {
 			Assert.Contains("NoSuchColumn", Assert.ThrowsAny<Exception>(() => PublicClassTests.Execute("http://127.0.0.1:9/", "SELECT NoSuchColumn FROM sys_tables")).Message);
 		}

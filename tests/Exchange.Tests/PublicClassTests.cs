@@ -87,6 +87,21 @@ namespace Exchange.Tests {
 			}
 		}
 	
+		[Fact]
+		public void ADeleteOfTwoItemsReportsTwoRows() {
+			string item = "<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>";
+			int deletes = 0;
+			using (LocalEws ews = new LocalEws(request => {
+				if (request.Contains("<m:FindItem")) return SelectTests.FindItem().Replace(item, item + item.Replace("AAA2", "AAA3"));
+				if (request.Contains("<m:GetItem")) return SelectTests.GetItem();
+				deletes++;
+				return "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><m:DeleteItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages><m:DeleteItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:DeleteItemResponseMessage></m:ResponseMessages></m:DeleteItemResponse></s:Body></s:Envelope>";
+			})) {
+				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Launch'").GetRowsAffected());
+				Assert.Equal(2, deletes);
+			}
+		}
+
 		/// <summary>
 		/// The chain picks the procedure by statement and table, and hands it the WHERE's ItemId and
 		/// the values the statement sets: UPDATE on Calendar sends UpdateItem for that item, INSERT

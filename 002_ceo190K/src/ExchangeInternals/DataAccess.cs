@@ -131,7 +131,7 @@ namespace ceo190K {
 			}
 			int affected = 0;
 			foreach (IrX row in rows) {
-				affected = Math.Max(affected, AL.tm(row.nX("@affectedrows"), 0));
+				affected += AL.tm(row.nX("@affectedrows"), 0);
 			}
 			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
 		}

@@ -399,8 +399,16 @@ namespace ceo190K {
 			throw new bA("", XI.u("The table [{0}] does not exist.", table));
 		}
 
+		/// <summary>The procedures EXEC runs: the operations gVj registers, each under the last part of its key, once.</summary>
 		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
-			return new SpInfo[0];
+			List<SpInfo> found = new List<SpInfo>();
+			foreach (string key in gVj.I.Keys) {
+				string name = key.Substring(key.LastIndexOf('.') + 1);
+				if ((AL.fM(procedure) || ItW.I(name, procedure)) && !found.Exists(p => ItW.I(p.GetProcedureName(), name))) {
+					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));
+				}
+			}
+			return found.ToArray();
 		}
 
 		public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure) {

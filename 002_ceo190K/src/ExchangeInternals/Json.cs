@@ -1,5 +1,6 @@
 using System;
 using System.Text;
+using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
@@ -49,7 +50,8 @@ namespace ceo190K {
 				if (value == null) {
 					builder.lq("null");
 				} else if (kind == F) {
-					builder.lq(value);
+					// A literal list is built with a comma after every entry (gVr): the comma before its closing bracket goes.
+					builder.lq(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
 					builder.lq("\"").lq(AL.fv(value)).lq("\"");
 				}
