@@ -923,7 +923,7 @@ namespace FacebookConnector {
         // Table names in ReplicationSkipGetDeleted are stored lower-cased so lookups through
         // Strings.vq match regardless of case.
         TokenRequest skipGetDeleted = new TokenRequest();
-        foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted)) {
+        foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted, new string[0])) {
           skipGetDeleted.O(skipped.ToLower(), true);
         }
 
@@ -1008,7 +1008,7 @@ namespace FacebookConnector {
         }
 
         TokenRequest skipGetDeleted = new TokenRequest();
-        foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted)) {
+        foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted, new string[0])) {
           skipGetDeleted.O(skipped.ToLower(), true);
         }
 

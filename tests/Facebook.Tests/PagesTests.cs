@@ -93,6 +93,21 @@ namespace Facebook.Tests
         }
 
         [Fact]
+        public void TheMetadataTablesAnswerInFrontOfTheHiddenClientSecret()
+        {
+            using (LocalGraphServer server = new LocalGraphServer(r => "{}"))
+            {
+                ConnectionSession session = Session(server);
+                IResultSet tables = new System.Data.CData.Facebook.StatementFactory().CreateStatement(session, 1, "SELECT * FROM sys_tables").GetResultSet(new QueryParameterCollection());
+                List<string> names = new List<string>();
+                while (tables.Next())
+                    names.Add((string)tables.GetValue(Array.FindIndex(tables.GetMetadata(), c => c.GetColumnName() == "TableName")));
+                Assert.Contains("Pages", names);
+                Assert.Empty(server.Requests);
+            }
+        }
+
+        [Fact]
         public void PageByIdBecomesOneGraphRequestAndARowWithTheAddInColumns()
         {
             // The select operation's steps past the connection settings: the statement's filters

@@ -66,10 +66,15 @@ namespace FacebookConnector
 		{
 		}
 
-		/// <summary>The rows of a metadata table.</summary>
+		/// <summary>The rows of a metadata table, under the columns the select names (all of the table's for *).</summary>
 		public PagedResultSet(ItemList<ResultRow> rows, SqlStatement select, IConnectionContext connection, AdoStatement statement) : this(new ResultList<IParameterBag>(), select, connection, statement)
 		{
 			this.rows.AddRange(rows);
+			H();
+			if (select != null && select.GetColumns() != null && select.GetColumns().Size() == 1 && select.GetColumns().Get(0) is SqlWildcardColumn)
+			{
+				columns = ((IDataConnection)connection).GetColumns(null, null, select.GetTableName());
+			}
 		}
 
 		public PagedResultSet(ResultList<IParameterBag> rows, SqlStatement select, IConnectionContext connection, AdoStatement statement)

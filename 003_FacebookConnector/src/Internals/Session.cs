@@ -268,10 +268,10 @@ namespace FacebookConnector
 			return GetInnerDataAccess();
 		}
 
-		/// <summary>The data access chain of the provider.</summary>
+		/// <summary>The data access chain of the provider, with the metadata tables in front of it.</summary>
 		protected virtual IDataAccess CreateDataAccess()
 		{
-			return ConnectorConfiguration.CreateDataAccess(this, Strings.xh(GetConnectionProperty("supportenhancedsql"), "false") ? DataAccessOptions.Default : DataAccessOptions.EnhancedQuery);
+			return new MetadataTablesAccess(this, ConnectorConfiguration.CreateDataAccess(this, Strings.xh(GetConnectionProperty("supportenhancedsql"), "false") ? DataAccessOptions.Default : DataAccessOptions.EnhancedQuery));
 		}
 
 		public override void Open()
@@ -522,6 +522,33 @@ namespace FacebookConnector
 			public void Log(int logLevel, string code, byte[] message, int offset, int length) { Log(logLevel, code, Encoding.UTF8.GetString(message, offset, length)); }
 			public void Log(int logLevel, string code, string format, string[] args) { Log(logLevel, code, string.Format(format, (object[])args)); }
 			public void LogException(int verbosity, string code, Exception ex) { Log(verbosity, code, ex.Message); }
+		}
+	}
+
+	/// <summary>
+	/// The head of a session's chain: a SELECT on a sys_ table, and its columns, go to the metadata
+	/// tables (FacebookMetadataAccess), which need no request; everything else goes down the chain.
+	/// </summary>
+	internal sealed class MetadataTablesAccess : ProxyIDataAccess
+	{
+		public MetadataTablesAccess(IDataConnection connection, IDataAccess next) : base(connection, next)
+		{
+		}
+
+		private static bool IsMetadataTable(string table)
+		{
+			return table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase);
+		}
+
+		public override global::EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
+		{
+			return IsMetadataTable(table) ? new FacebookMetadataAccess(connection).GetColumns(catalog, schema, table) : base.GetColumns(catalog, schema, table);
+		}
+
+		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
+		{
+			SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+			return select != null && IsMetadataTable(select.GetTableName()) ? new FacebookMetadataAccess(connection).ExecuteQuery(sqlQuery, parameters, behavior) : base.ExecuteQuery(sqlQuery, parameters, behavior);
 		}
 	}
 
