@@ -76,7 +76,7 @@ namespace GoogleCalendarProvider {
 						bool flag4 = ConnectionStringUtil.md(value) || ConnectionStringUtil.WJ(value, "null");
 						if (!flag4) {
 							this.timeStamp = TimeStamp.v(value, false, true);
-							value = this.timeStamp.sd("");
+							value = this.timeStamp.sd(columnInfo.GetDataType() == 5 ? "yyyy-MM-dd" : "");
 						}
 					} else {
 						bool flag5 = value != null && columnInfo.GetDataType() == 3;

@@ -1259,8 +1259,8 @@ namespace GoogleCalendarProvider {
       } catch (Exception l) {
         object[] s = new object[3];
         s[0] = b;
-        s[1] = l;
-        s[2] = h.GetTableNameAt(0);
+        s[1] = h.GetTableNameAt(0);
+        s[2] = l;
         throw MessageFormatter2.T("SQLParser", "Unrecognized column [{0}] in query for table [{1}].", s);
       }
 

@@ -46,6 +46,26 @@ namespace GoogleCalendar.Tests
         }
 
         [Fact]
+        public void AnAllDayEventSendsPlainDates()
+        {
+            using (LocalGoogleServer server = Server())
+            {
+                Run(server, "INSERT INTO [Work] (Summary, StartDate, EndDate) VALUES ('Trip', '2026-04-01', '2026-04-02')");
+                Assert.Equal("{\"summary\":\"Trip\",\"start\":{\"date\":\"2026-04-01\"},\"end\":{\"date\":\"2026-04-02\"}}", server.Bodies.Last());
+            }
+        }
+
+        [Fact]
+        public void AnUnknownColumnInTheWhereNamesItsTable()
+        {
+            using (LocalGoogleServer server = Server())
+            {
+                System.Exception error = Assert.ThrowsAny<System.Exception>(() => Run(server, "SELECT * FROM [Work] WHERE ShowDeleted = true").Next());
+                Assert.Contains("Unrecognized column [ShowDeleted] in query for table [Work].", error.Message);
+            }
+        }
+
+        [Fact]
         public void UpdatePatchesAndDeleteRemovesTheEventTheIdNames()
         {
             using (LocalGoogleServer server = Server())
