@@ -85,9 +85,9 @@ namespace GoogleSheets {
 			}
 			ColumnInfo[] result;
 			string script = scripts.GetSchema(table + ".RSD");
-			if (script != null) {
+			if (script != null && !IsMetadataTable(table, script)) {
 				result = ScriptColumns(table, script, "data");
-			} else if (next != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
+			} else if (IsMetadataTable(table, script)) {
 				// The metadata tables the connector has no script for are the next layer's.
 				return next.GetColumns(catalog, schema, table);
 			} else {
@@ -154,7 +154,7 @@ namespace GoogleSheets {
 			}
 			string table = query.GetStatement().GetTableName();
 			string tableScript = scripts.GetSchema(table + ".RSD");
-			if (tableScript == null && next != null && table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+			if (IsMetadataTable(table, tableScript))
 				return next.ExecuteQuery(sqlQuery, parameters, behavior);
 			Criteria(query.GetStatement().GetCriteria(), input);
 			List<JsonWriter> rows;
@@ -295,6 +295,14 @@ namespace GoogleSheets {
 					ErrorContext.Ys(row.Hr("info:isreadonly"), false), extra, false));
 			}
 			return list.ToArray();
+		}
+
+		/// <summary>
+		/// A sys_ table is the next layer's (the metadata tables) unless its script has a part per
+		/// method (sys_data): the scripts of sys_tables, sys_tablecolumns and sys_views only list.
+		/// </summary>
+		private bool IsMetadataTable(string table, string script) {
+			return next != null && table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && (script == null || !script.Contains("<mirorel:script method="));
 		}
 
 		/// <summary>An attribute of the script's info element (null: the info element's text itself).</summary>

@@ -1345,8 +1345,8 @@ namespace GoogleSheets
 				string format = "Unrecognized column [{0}] in query for table [{1}].";
 				object[] array = new object[3];
 				array[0] = columnName;
-				array[1] = ex;
-				array[2] = columns.n(0);
+				array[1] = columns.n(0);
+				array[2] = ex;
 				throw MessageFormatter.I(source, format, array);
 			}
 			result = columnInfo;

@@ -114,6 +114,36 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		private static DataTable Query(LocalSheetsServer server, string sql) {
+			DataConnectionCore connection = Connect(server);
+			Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+			DataTable table = new DataTable();
+			table.Load(new GoogleSheetsDataReader(engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql).ExecuteResultSet(new QueryParameterCollection()), "", 0));
+			return table;
+		}
+
+		[Fact]
+		public void SysTablesAndSysTableColumnsListTheSheetsAndTheirColumns() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? Files :
+				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? "{\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"]]}" :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				Assert.Contains("Budget_Sheet1", Query(server, "SELECT * FROM sys_tables").Rows.Cast<DataRow>().Select(r => (string)r["TableName"]));
+				Assert.Equal(new[] { "id", "name", "age" }, Query(server, "SELECT * FROM sys_tablecolumns WHERE TableName = 'Budget_Sheet1'").Rows.Cast<DataRow>().Select(r => (string)r["ColumnName"]));
+			}
+		}
+
+		[Fact]
+		public void AnUnknownColumnInTheWhereNamesItsTable() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/drive/v3/files?") ? Files :
+				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? "{\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"]]}" :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? Spreadsheet : null)) {
+				Exception error = Assert.ThrowsAny<Exception>(() => Query(server, "SELECT * FROM [Budget_Sheet1] WHERE ShowDeleted = true"));
+				Assert.Contains("Unrecognized column [ShowDeleted] in query for table [Budget_Sheet1].", error.Message);
+			}
+		}
+
 		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>
