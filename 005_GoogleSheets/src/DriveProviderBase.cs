@@ -706,6 +706,84 @@ namespace GoogleSheets {
     }
   }
 
+  internal class UploadFileOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      string localFile = ErrorContext.YI(context.HY("LocalFile"), "");
+      string fileData = ErrorContext.YI(context.HY("FileData"), "");
+      if(ErrorContext.fY(localFile) && ErrorContext.fY(fileData)) {
+        throw DriveException.Create("Google Drive Exception", "You must specify either the LocalFile path or FileData.");
+      }
+      SetContent(Connection, context);
+
+      Connection.n();
+      if(!ErrorContext.fY(context.HY("Description"))) {
+        Connection.O(itemIndex, context.HY("Description"));
+      }
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      if(!ErrorContext.fY(context.HY("ParentIds"))) {
+        Connection.yJ(itemIndex, context.HY("ParentIds"));
+      }
+
+      string newId = "";
+      try {
+        LogRequest("UploadFile");
+        newId = Connection.yL(context.HY("Name"), context.HY("MIMEType"));
+      } finally {
+        this.LogResponse();
+      }
+
+      if(!ErrorContext.fY(newId)) {
+        context.ar("Success", "TRUE");
+        context.ar("Id", newId);
+      } else {
+        context.ar("Success", "FALSE");
+      }
+      context.le();
+    }
+
+    /* The content to upload: the LocalFile, else the FileData in its Encoding (NONE or BASE64). */
+    internal static void SetContent(HttpConnection connection, IRequestContext context) {
+      if(!ErrorContext.fY(context.HY("LocalFile"))) {
+        connection.q(context.HY("LocalFile"));
+      } else if(!ErrorContext.fY(context.HY("FileData"))) {
+        connection.E(StringHelper.K(context.HY("Encoding"), "NONE") ? TextCodec.RK(context.HY("FileData")) : TextCodec.DecodeBase64(context.HY("FileData")));
+      }
+    }
+  }
+
+  internal class UpdateResourceOperation : DriveProviderBase, IApiMethod {
+    /***************************************************
+     * Execution Method
+     ***************************************************/
+    public void Execute(IRequestContext context) {
+      Configure(context); // Initialize the session
+
+      UploadFileOperation.SetContent(Connection, context);
+      Connection.n();
+      if(!ErrorContext.fY(context.HY("Description"))) {
+        Connection.O(itemIndex, context.HY("Description"));
+      }
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+
+      string id = "";
+      try {
+        LogRequest("UpdateResource");
+        id = Connection.yZ(this.ResourceId, context.HY("Name"), context.HY("MIMEType"));
+      } finally {
+        this.LogResponse();
+      }
+
+      context.ar("Success", ErrorContext.fY(id) ? "FALSE" : "TRUE");
+      context.ar("Id", ErrorContext.YI(id, this.ResourceId));
+      context.le();
+    }
+  }
+
   internal class DriveException : ErrorCatalogBase {
     private KeyIndexMap<string, string> translations;
     protected internal DriveException() {

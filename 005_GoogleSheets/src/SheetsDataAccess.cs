@@ -201,7 +201,8 @@ namespace GoogleSheets {
 		}
 
 		private List<JsonWriter> RunScript(string script, string method, JsonWriter input, SqlParser query) {
-			string part = Part(script, method);
+			// A mirorel:check block runs only when its attribute (an _input. one: the input) has a value.
+			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => ErrorContext.fY(input.Hr(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
 			List<JsonWriter> rows = new List<JsonWriter>();
 			foreach (Match step in Step.Matches(part)) {
 				Dictionary<string, string> a = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);

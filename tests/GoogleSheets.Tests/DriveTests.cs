@@ -144,6 +144,42 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>UploadDocument starts a resumable upload with the file's metadata and puts the local file's content at the session's address.</summary>
+		[Fact]
+		public void UploadDocumentUploadsALocalFileAndGivesItsId() {
+			string file = System.IO.Path.GetTempFileName();
+			System.IO.File.WriteAllText(file, "Name,Age\nBob,31\n");
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/upload/drive/v3/files?") ? "" : target.StartsWith("/upload/session?") ? "{\"id\":\"1Upxxxxx\",\"name\":\"plan.csv\"}" : null)) {
+				server.Location = target => target.StartsWith("/upload/drive/v3/files?") ? "https://www.googleapis.com/upload/session?upload_id=u1" : null;
+				DataTable table = Query(server, "EXEC UploadDocument @Name = 'plan.csv', @LocalFile = '" + file + "', @ParentIds = 'folder1'");
+
+				Assert.Equal(new[] { "POST /upload/drive/v3/files?supportsTeamDrives=true&uploadType=resumable", "PUT /upload/session?upload_id=u1" }, server.Requests);
+				string metadata = server.Bodies[0].Replace(" ", "");
+				Assert.Contains("\"name\":\"plan.csv\"", metadata);
+				Assert.Contains("\"mimeType\":\"application/vnd.google-apps.spreadsheet\"", metadata);
+				Assert.Contains("\"parents\":[\"folder1\"]", metadata);
+				Assert.Equal("Name,Age\nBob,31\n", server.Bodies[1]);
+				Assert.Equal("1Upxxxxx", table.Rows[0]["Id"]);
+				Assert.Equal("TRUE", table.Rows[0]["Success"]);
+			}
+			System.IO.File.Delete(file);
+		}
+
+		/// <summary>With an Id, UploadDocument updates that file: the session starts with a PATCH of its metadata and the FileData (base64) is its content.</summary>
+		[Fact]
+		public void UploadDocumentWithAnIdUpdatesThatFile() {
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/upload/drive/v3/files/" + Id + "?") ? "" : target.StartsWith("/upload/session?") ? "{\"id\":\"" + Id + "\"}" : null)) {
+				server.Location = target => target.StartsWith("/upload/drive/v3/files/") ? "https://www.googleapis.com/upload/session?upload_id=u2" : null;
+				DataTable table = Query(server, "EXEC UploadDocument @Id = '" + Id + "', @FileData = '" + Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("a,b")) + "'");
+
+				Assert.Equal(new[] { "PATCH /upload/drive/v3/files/" + Id + "?supportsTeamDrives=true&uploadType=resumable", "PUT /upload/session?upload_id=u2" }, server.Requests);
+				Assert.Equal("a,b", server.Bodies[1]);
+				Assert.Equal(Id, table.Rows[0]["Id"]);
+			}
+		}
+
 		[Fact]
 		public void CreateSpreadsheetCreatesTheDriveFile() {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>

@@ -27,6 +27,8 @@ namespace GoogleSheets.Tests
         public readonly List<string> Targets = new List<string>();
         public readonly List<string> Authorizations = new List<string>();
         public readonly List<string> Bodies = new List<string>();
+        /// <summary>The Location header of the answer to a path and query (an upload session's address), none when null.</summary>
+        public Func<string, string> Location = target => null;
 
         public LocalSheetsServer(Func<string, string> respond)
         {
@@ -83,7 +85,8 @@ namespace GoogleSheets.Tests
                 string body = respond(target);
                 byte[] bytes = Encoding.UTF8.GetBytes(body ?? "{\"error\":\"not found\"}");
                 string status = body == null ? "404 Not Found" : "200 OK";
-                byte[] header = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\nContent-Type: application/json; charset=UTF-8\r\nContent-Length: " + bytes.Length + "\r\nConnection: close\r\n\r\n");
+                string location = Location(target);
+                byte[] header = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\nContent-Type: application/json; charset=UTF-8\r\nContent-Length: " + bytes.Length + (location == null ? "" : "\r\nLocation: " + location) + "\r\nConnection: close\r\n\r\n");
                 tls.Write(header, 0, header.Length);
                 tls.Write(bytes, 0, bytes.Length);
                 tls.Flush();

@@ -35,7 +35,7 @@ namespace GoogleSheets {
 	/// firewall u/C/j/g/F/v, R the object its certificate checks go to), the query values of the
 	/// next requests (yU; a q value narrows the query a call makes, until g forgets them) and the
 	/// calls: files (s list, AS by id, Ag the files in folders, yw create a folder, yL create a
-	/// file, AF delete, yx download or export), permissions (AN list, Al apply the items y/p/v/L/d/F/E
+	/// file, uploading the content of q or E when there is one, yZ update a file, AF delete, yx download or export), permissions (AN list, Al apply the items y/p/v/L/d/F/E
 	/// made) and team drives (z list, yT create, Aj delete), each with the rows it read.
 	/// </summary>
 	internal class HttpConnection {
@@ -269,7 +269,37 @@ namespace GoogleSheets {
 			body.h("/json/starred", draft.Starred ? "true" : "false", CategoryCatalog<CategoryKind>.y);
 			body.h("/json/viewersCanCopyContent", draft.Restricted ? "false" : "true", CategoryCatalog<CategoryKind>.y);
 			Parents(body, draft.Parents);
-			return SheetsHttp.Text(Json(Send("POST", "/drive/v3/files", Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
+			byte[] media = Media();
+			return SheetsHttp.Text(Json(media != null ? Upload("POST", null, body.ToString(), media) : Send("POST", "/drive/v3/files", Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
+		}
+
+		/// <summary>Updates a file: its name, the properties of n and, when there is content to upload, its type and content; gives its id.</summary>
+		public string yZ(string id, string name, string mimeType) {
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
+			Draft draft = drafts.Count > 0 ? drafts[0] : new Draft();
+			byte[] media = Media();
+			BatchBuilder body = new BatchBuilder();
+			if (!ErrorContext.fY(name)) body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
+			if (media != null && !ErrorContext.fY(mimeType)) body.h("/json/mimeType", mimeType, CategoryCatalog<CategoryKind>.G);
+			if (!ErrorContext.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
+			body.h("/json/starred", draft.Starred ? "true" : "false", CategoryCatalog<CategoryKind>.y);
+			return SheetsHttp.Text(Json(media != null ? Upload("PATCH", id, body.ToString(), media) : Send("PATCH", "/drive/v3/files/" + Uri.EscapeDataString(id), Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
+		}
+
+		/// <summary>The content an upload sends: the local file q names, else the bytes E was given; null when there is none.</summary>
+		private byte[] Media() {
+			if (!ErrorContext.fY(localFile)) return File.ReadAllBytes(Environment.ExpandEnvironmentVariables(localFile));
+			return content.Length > 0 ? content : null;
+		}
+
+		/// <summary>
+		/// A resumable upload: the metadata starts an upload session (POST a new file, PATCH a file's
+		/// under /upload), whose address the answer's Location header gives; the content is PUT there.
+		/// </summary>
+		private byte[] Upload(string method, string id, string metadata, byte[] media) {
+			Send(method, "/upload/drive/v3/files" + (ErrorContext.fY(id) ? "" : "/" + Uri.EscapeDataString(id)), Query("supportsTeamDrives", "true", "uploadType", "resumable"), metadata, false);
+			string session = System.Text.RegularExpressions.Regex.Match(transferredHeaders, "^Location:\\s*(\\S+)", System.Text.RegularExpressions.RegexOptions.Multiline | System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups[1].Value;
+			return Send("PUT", session, new List<KeyValuePair<string, string>>(), media, "application/octet-stream", false);
 		}
 
 		private static void Parents(BatchBuilder body, string parentIds) {
@@ -287,6 +317,7 @@ namespace GoogleSheets {
 		public void q(string file) { localFile = file; }
 		public void u(bool value) { overwrite = value; }
 		public byte[] E() { return content; }
+		public void E(byte[] data) { content = data ?? new byte[0]; }
 
 		/// <summary>
 		/// Downloads a file; a Google document is exported in the format given (its Office
@@ -455,6 +486,11 @@ namespace GoogleSheets {
 		/// others are added where the call sets none.
 		/// </summary>
 		private byte[] Send(string method, string path, List<KeyValuePair<string, string>> query, string body, bool filtered) {
+			return Send(method, path, query, body == null ? null : Encoding.UTF8.GetBytes(body), "application/json; charset=UTF-8", filtered);
+		}
+
+		/// <summary>Sends a request whose body is the bytes given, of the content type given; a path that is an absolute URL (an upload session's) is sent as it is.</summary>
+		private byte[] Send(string method, string path, List<KeyValuePair<string, string>> query, byte[] sent, string contentType, bool filtered) {
 			if (filtered) {
 				foreach (KeyValuePair<string, string> filter in filters) {
 					int at = query.FindIndex(delegate(KeyValuePair<string, string> e) { return e.Key == filter.Key; });
@@ -465,7 +501,7 @@ namespace GoogleSheets {
 				foreach (KeyValuePair<string, string> filter in filters)
 					if (filter.Key != "q" && query.FindIndex(delegate(KeyValuePair<string, string> e) { return e.Key == filter.Key; }) < 0) query.Add(filter);
 			}
-			StringBuilder url = new StringBuilder(ErrorContext.YI(AT("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
+			StringBuilder url = new StringBuilder(path.StartsWith("https://") || path.StartsWith("http://") ? "" : ErrorContext.YI(AT("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
 			for (int i = 0; i < query.Count; i++)
 				url.Append(i == 0 ? '?' : '&').Append(Uri.EscapeDataString(query[i].Key)).Append('=').Append(Uri.EscapeDataString(query[i].Value ?? ""));
 
@@ -478,12 +514,11 @@ namespace GoogleSheets {
 			request.Proxy = Proxy();
 			if (!ErrorContext.fY(AT("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = AT("ProxyAuthorization");
 			request.ServerCertificateValidationCallback = Validate;
-			byte[] sent = body == null ? null : Encoding.UTF8.GetBytes(body);
 			if (sent != null) {
-				request.ContentType = "application/json; charset=UTF-8";
+				request.ContentType = contentType;
 				request.ContentLength = sent.Length;
 			}
-			transferredRequest = logRequest && body != null ? body : "";
+			transferredRequest = logRequest && sent != null ? Encoding.UTF8.GetString(sent) : "";
 			sentHeaders = method + " " + url + "\r\n" + request.Headers;
 			if (sent != null) using (Stream stream = request.GetRequestStream()) stream.Write(sent, 0, sent.Length);
 

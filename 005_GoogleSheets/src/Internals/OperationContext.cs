@@ -180,8 +180,8 @@ namespace GoogleSheets {
 
 	/// <summary>
 	/// The operation a schema script calls by name (EXECUTEOPERATION): the input's Operation names
-	/// the sheet procedure, Drive procedure or sign-in step to run (the Drive operations whose class
-	/// is not in the part, googledriveUploadFile and googledriveUpdateResource, are not supported;
+	/// the sheet procedure, Drive procedure or sign-in step to run (UploadDocument's
+	/// googledriveUploadFile, or googledriveUpdateResource when an Id is given;
 	/// DeleteSpreadsheet's SpreadsheetId is the Id of the Drive file, the Spreadsheets table lists the Drive files of the spreadsheet type); PrepareRequest adjusts the request first, and
 	/// each record the step gives goes through PrepareRecord before it is pushed.
 	/// </summary>
@@ -223,6 +223,8 @@ namespace GoogleSheets {
 					request.YT("Id", request.Hr("SpreadsheetId"));
 					return new DeleteResourceOperation();
 				case "googledrivedownloadfile": return new DownloadFileOperation();
+				case "googledriveuploadfile": return new UploadFileOperation();
+				case "googledriveupdateresource": return new UpdateResourceOperation();
 				case "googledrivelistspreadsheets":
 					request.YT("Query", "mimeType='application/vnd.google-apps.spreadsheet'");
 					return new ListResourcesOperation();
