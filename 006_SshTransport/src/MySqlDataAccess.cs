@@ -545,6 +545,7 @@ namespace SshTransport
 					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
+			      case 15: // VARCHAR
 			      case 253:  
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
 					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  

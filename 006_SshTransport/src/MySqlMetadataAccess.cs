@@ -492,10 +492,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 													{
 														catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
 														schemaName = this.GetCriteriaValue(statement, "SchemaName", parameters);
-														string procedureName = this.GetCriteriaValue(statement, "ProcedureName", parameters);
 														string parameterName = this.GetCriteriaValue(statement, "ColumnName", parameters);
-														this.procedureNamePattern = procedureName;
-														procedureName = SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
+														// As for the tables: a LIKE value is a pattern, an equal one the name itself ('_' and all).
+														this.procedureNamePattern = this.GetCriteriaValue(statement, "ProcedureName", parameters, true);
+														string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 														rows = this.GetProcedureParameters(catalogName, schemaName, procedureName, parameterName);
 													}
 													else

@@ -150,6 +150,40 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void SysTableColumnsNamesTheColumnsTypes()
+        {
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ColumnName, DataTypeName FROM sys_tablecolumns WHERE TableName = @t", "t", table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal("int", reader["DataTypeName"]);
+                Assert.True(reader.Read());
+                Assert.Equal("varchar", reader["DataTypeName"]);
+            }
+        }
+
+        [Fact]
+        public void SysProcedureParametersListsAProcedureWhoseNameHoldsAnUnderscore()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT) SET b = a * 2");
+            try
+            {
+                using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ColumnName FROM sys_procedureparameters WHERE ProcedureName = @p", "p", procedure), null, CommandBehavior.Default))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("a", reader["ColumnName"]);
+                    Assert.True(reader.Read());
+                    Assert.Equal("b", reader["ColumnName"]);
+                    Assert.False(reader.Read());
+                }
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void ARolledBackTransactionLeavesNoRow()
         {
             handle.SetTransactionLevel((int)IsolationLevel.ReadCommitted);
