@@ -81,11 +81,11 @@ namespace RssDataProvider
     }
 
     /// <summary>
-    /// The in-memory layer of SupportEnhancedSQL: a SELECT of the feed table with a WHERE, an
-    /// ORDER BY or an OFFSET reads all the table's rows from the layer below, keeps those its WHERE
-    /// holds for (parameters bound by name), sorts them, skips the OFFSET, keeps the LIMIT and
-    /// gives the statement's columns. Other statements, and those of the metadata tables, go on to
-    /// the layer below.
+    /// The in-memory layer of SupportEnhancedSQL: a SELECT with a WHERE, an ORDER BY, an OFFSET,
+    /// a join, GROUP BY, DISTINCT or a computed or aliased item runs in memory (the engine's
+    /// SqlMemoryQuery) over all the rows of each table read from the layer below; its rows are
+    /// given as the feed's rows, each value under its column's name as text. Other statements,
+    /// and those of the metadata tables, go on to the layer below.
     /// </summary>
     internal class TableMapper : ProxyIDataAccess, RxOpenSqlStatement
     {
@@ -94,116 +94,31 @@ namespace RssDataProvider
         public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
-            if (select == null || MapCachingProperties.IsMetadataQuery(select) || select.IsJoinQuery() || select.IsDistinct() || !MapCachingProperties.IsEmpty(select.GetGroupBy())
-                || (select.GetCriteria() == null && MapCachingProperties.IsEmpty(select.GetOrderBy()) && select.GetOffset() <= 0))
+            if (!(select is SqlSelectStatement) || MapCachingProperties.IsMetadataQuery(select)
+                || (!SqlMemoryQuery.IsEnhanced(select) && select.GetCriteria() == null && MapCachingProperties.IsEmpty(select.GetOrderBy()) && select.GetOffset() <= 0))
             {
                 return base.ExecuteQuery(sqlQuery, parameters, behavior);
             }
-            FeedResultSet source = (FeedResultSet)base.ExecuteQuery(new SQLQuery(InternalQueryRunner.SelectAll(select.GetTable()), sqlQuery.GetCommandType()), parameters, behavior);
-
-            Dictionary<string, FeedColumn> types = new Dictionary<string, FeedColumn>(StringComparer.OrdinalIgnoreCase);
-            foreach (FeedColumn c in source.Columns) types[c.Name] = c;
+            IResultSet result = new SqlMemoryQuery(next, false).ExecuteQuery(sqlQuery, parameters, behavior);
+            List<FeedColumn> columns = new List<FeedColumn>();
+            foreach (ColumnInfo c in result.GetMetadata())
+            {
+                FeedColumn column = new FeedColumn { Name = c.GetColumnAlias(), TypeName = c.GetDataTypeName(), Size = c.GetColumnSize(), IsKey = c.GetIsKey(), Description = c.GetDescription() };
+                column.Type = FeedColumn.TypeOf(column.TypeName == "decimal" ? "currency" : column.TypeName);
+                columns.Add(column);
+            }
             ItemList<ConfigReader> rows = new ItemList<ConfigReader>();
-            foreach (ConfigReader row in source.Rows)
+            while (result.Next())
             {
-                if (select.GetCriteria() == null || IsTrue(Bind(select.GetCriteria(), row, types, parameters).Evaluate())) rows.Add(row);
-            }
-            if (!MapCachingProperties.IsEmpty(select.GetOrderBy()))
-            {
-                rows = Sort(rows, select.GetOrderBy(), types, parameters);
-            }
-            int offset = Math.Max(select.GetOffset(), 0);
-            rows.RemoveRange(0, Math.Min(offset, rows.Count));
-            int limit = select.GetLimit();
-            if (limit >= 0 && rows.Count > limit) rows.RemoveRange(limit, rows.Count - limit);
-            return new FeedResultSet(FeedResultSet.Select(select, source.Columns), rows, connection, select.GetTableName());
-        }
-
-        private static bool IsTrue(SqlValue value) => value.GetValueType() == SqlValueType.BOOLEAN && value.GetValueAsBool(false);
-
-        /// <summary>Rows in the order of the ORDER BY's columns (nulls first when ascending); rows that tie keep their order.</summary>
-        private static ItemList<ConfigReader> Sort(ItemList<ConfigReader> rows, SqlCollection<SqlOrderSpec> orderBy, Dictionary<string, FeedColumn> types, QueryParameterCollection parameters)
-        {
-            List<KeyValuePair<int, ConfigReader>> indexed = new List<KeyValuePair<int, ConfigReader>>();
-            for (int i = 0; i < rows.Count; i++) indexed.Add(new KeyValuePair<int, ConfigReader>(i, rows[i]));
-            indexed.Sort((a, b) =>
-            {
-                foreach (SqlOrderSpec spec in orderBy)
+                ConfigReader row = new ConfigReader();
+                for (int i = 0; i < columns.Count; i++)
                 {
-                    SqlValue x = Bind(spec.GetExpr(), a.Value, types, parameters).Evaluate();
-                    SqlValue y = Bind(spec.GetExpr(), b.Value, types, parameters).Evaluate();
-                    int c = Compare(x, y);
-                    if (c != 0) return spec.GetOrder() == SortOrder.Desc ? -c : c;
+                    object value = result.GetValue(i);
+                    row.Push(columns[i].Name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
                 }
-                return a.Key.CompareTo(b.Key);
-            });
-            ItemList<ConfigReader> sorted = new ItemList<ConfigReader>();
-            foreach (KeyValuePair<int, ConfigReader> pair in indexed) sorted.Add(pair.Value);
-            return sorted;
-        }
-
-        /// <summary>Two values compared as a WHERE compares them (numbers as numbers, dates as dates, text without case); null first.</summary>
-        private static int Compare(SqlValue x, SqlValue y)
-        {
-            if (x.IsNull() || y.IsNull()) return x.IsNull() == y.IsNull() ? 0 : (x.IsNull() ? -1 : 1);
-            if (IsTrue(new SqlCriteria(new SqlValueExpression(x), ComparisonType.EQUAL, new SqlValueExpression(y)).Evaluate())) return 0;
-            return IsTrue(new SqlCriteria(new SqlValueExpression(x), ComparisonType.SMALLER, new SqlValueExpression(y)).Evaluate()) ? -1 : 1;
-        }
-
-        /// <summary>
-        /// The expression with the row's values in place of its columns and the parameters' values
-        /// in place of its parameters, so that the engine evaluates it.
-        /// </summary>
-        private static SqlExpression Bind(SqlExpression e, ConfigReader row, Dictionary<string, FeedColumn> types, QueryParameterCollection parameters)
-        {
-            if (e == null) return null;
-            if (e is SqlCondition)
-            {
-                SqlCondition c = (SqlCondition)e;
-                return new SqlCondition(Bind(c.GetLeft(), row, types, parameters), c.GetLogicOp(), Bind(c.GetRight(), row, types, parameters));
+                rows.Add(row);
             }
-            if (e is SqlConditionNot)
-            {
-                return new SqlConditionNot(Bind(((SqlConditionNot)e).GetCondition(), row, types, parameters));
-            }
-            if (e is SqlCriteria)
-            {
-                SqlCriteria c = (SqlCriteria)e;
-                return new SqlCriteria(Bind(c.GetLeft(), row, types, parameters), c.GetOperator(), Bind(c.GetRight(), row, types, parameters), Bind(c.GetEscape(), row, types, parameters));
-            }
-            if (e is SqlExpressionList)
-            {
-                SqlExpression[] items = ((SqlExpressionList)e).GetExprList();
-                SqlExpression[] bound = new SqlExpression[items.Length];
-                for (int i = 0; i < items.Length; i++) bound[i] = Bind(items[i], row, types, parameters);
-                return new SqlExpressionList(bound);
-            }
-            if (e is SqlValueExpression && ((SqlValueExpression)e).IsParameter() && !e.IsEvaluatable())
-            {
-                string name = ((SqlValueExpression)e).GetParameterName();
-                QueryParameter p = CriteriaTools.GetParameter(parameters, name);
-                if (p == null) throw new RSSException("Unable to bind the parameter: " + name + ".");
-                return new SqlValueExpression(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
-            }
-            if (e is SqlGeneralColumn && !e.IsEvaluatable())
-            {
-                string name = ((SqlColumn)e).GetColumnName();
-                FeedColumn column;
-                if (!types.TryGetValue(name ?? "", out column)) throw new RSSException("Column not found: " + name + ".");
-                string text = row.Get(column.Name);
-                return new SqlValueExpression(text == null ? SqlValue.NULL : new SqlValue(ValueType(column), text));
-            }
-            if (e.IsEvaluatable()) return e;
-            throw new NotSupportedException("The expression " + e + " cannot be evaluated on the feed's rows.");
-        }
-
-        /// <summary>How a column's text compares: by its detected type.</summary>
-        private static SqlValueType ValueType(FeedColumn column)
-        {
-            if (column.Type == typeof(int) || column.Type == typeof(long) || column.Type == typeof(double) || column.Type == typeof(decimal)) return SqlValueType.NUMBER;
-            if (column.Type == typeof(DateTime)) return SqlValueType.DATETIME;
-            if (column.Type == typeof(bool)) return SqlValueType.BOOLEAN;
-            return SqlValueType.STRING;
+            return new FeedResultSet(columns, rows, connection, select.GetTableName());
         }
     }
 

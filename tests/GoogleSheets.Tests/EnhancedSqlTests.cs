@@ -17,11 +17,15 @@ namespace GoogleSheets.Tests {
 		private const string Values =
 			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\",\"City\"]," +
 			"[\"Bob\",\"31\",\"Oslo\"],[\"Ann\",\"27\",\"Rome\"],[\"Cid\",\"100\",\"Oslo\"],[\"Dee\",\"9\",\"Oslo\"]]}";
+		private const string People = "{\"range\":\"People!A1:B100\",\"majorDimension\":\"ROWS\",\"values\":[[\"City\",\"Country\"],[\"Oslo\",\"Norway\"],[\"Rome\",\"Italy\"]]}";
+		private const string TwoSheets = "{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
+			"{\"properties\":{\"sheetId\":0,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}," +
+			"{\"properties\":{\"sheetId\":1,\"title\":\"People\",\"index\":1,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":2}}}]}";
 
 		private static DataTable Select(string sql, string supportEnhancedSql) {
 			using (LocalSheetsServer server = new LocalSheetsServer(target =>
-				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? Values :
-				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? DriveTests.Spreadsheet : null)) {
+				target.StartsWith("/v4/spreadsheets/" + Id + "/values/") ? (target.Contains("People") ? People : Values) :
+				target.StartsWith("/v4/spreadsheets/" + Id + "?") ? TwoSheets : null)) {
 				DataConnectionCore connection = DriveTests.Connect(server, "Spreadsheet", Id, "SupportEnhancedSQL", supportEnhancedSql);
 				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
@@ -41,6 +45,24 @@ namespace GoogleSheets.Tests {
 			Assert.Equal(new[] { "100", "31" }, table.Rows.Cast<DataRow>().Select(r => Convert.ToString(r["Age"])).ToArray());
 			Exception refused = Assert.ThrowsAny<Exception>(() => Select(sql, "false"));
 			Assert.Contains("SupportEnhancedSQL", refused.Message);
+		}
+
+		private static string[] Column(DataTable table, string name) {
+			return table.Rows.Cast<DataRow>().Select(r => Convert.ToString(r[name])).ToArray();
+		}
+
+		[Fact]
+		public void GroupByDistinctAndAJoinOfTwoSheetsRunInMemory() {
+			DataTable grouped = Select("SELECT City, COUNT(*) AS Names, SUM(Age) AS Years FROM [Budget_Sheet1] GROUP BY City ORDER BY City", null);
+			Assert.Equal(new[] { "Oslo", "Rome" }, Column(grouped, "City"));
+			Assert.Equal(new[] { "3", "1" }, Column(grouped, "Names"));
+			Assert.Equal(new[] { "140", "27" }, Column(grouped, "Years"));
+
+			Assert.Equal(new[] { "Oslo", "Rome" }, Column(Select("SELECT DISTINCT City FROM [Budget_Sheet1]", null), "City"));
+
+			DataTable joined = Select("SELECT s.Name, p.Country FROM [Budget_Sheet1] s JOIN [Budget_People] p ON s.City = p.City WHERE s.Age < 50 ORDER BY s.Name", null);
+			Assert.Equal(new[] { "Ann", "Bob", "Dee" }, Column(joined, "Name"));
+			Assert.Equal(new[] { "Italy", "Norway", "Norway" }, Column(joined, "Country"));
 		}
 	}
 }

@@ -202,6 +202,33 @@ namespace RSS.Tests
         }
 
         [Fact]
+        public void GroupByDistinctAndJoinsOfTheFeedRunInMemory()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss")))
+            {
+                DataTable data = new DataTable();
+                new RSSDataAdapter("SELECT FeedTitle, COUNT(*) AS Items, COUNT(EnclosureURL) AS Enclosed, SUM(EnclosureLength) AS Bytes FROM [Local_News_Today] GROUP BY FeedTitle", connection).Fill(data);
+                DataRow group = Assert.Single(data.Rows.Cast<DataRow>());
+                Assert.Equal(new object[] { "Local News: Today", 2, 1, 1234m }, group.ItemArray);
+
+                data = new DataTable();
+                new RSSDataAdapter("SELECT DISTINCT FeedTitle FROM [Local_News_Today]", connection).Fill(data);
+                Assert.Equal("Local News: Today", Assert.Single(data.Rows.Cast<DataRow>())["FeedTitle"]);
+
+                data = new DataTable();
+                new RSSDataAdapter("SELECT a.title AS Earlier, b.title AS Later FROM [Local_News_Today] a LEFT JOIN [Local_News_Today] b ON a.PubDate < b.PubDate ORDER BY a.PubDate", connection).Fill(data);
+                Assert.Equal(new[] { "First story", "Second story" }, data.Rows.Cast<DataRow>().Select(r => (string)r["Earlier"]).ToArray());
+                Assert.Equal(new object[] { "Second story", DBNull.Value }, data.Rows.Cast<DataRow>().Select(r => r["Later"]).ToArray());
+            }
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss") + ";SupportEnhancedSQL=false"))
+            {
+                Assert.Throws<NotSupportedException>(() => new RSSCommand("SELECT DISTINCT FeedTitle FROM [Local_News_Today]", connection).ExecuteReader());
+            }
+        }
+
+        [Fact]
         public void MetadataTablesListTheFeedItsColumnsAndTheConnectionsSettings()
         {
             using (LocalFeedServer server = new LocalFeedServer())

@@ -321,7 +321,7 @@ namespace EvdeFen.Sql
                     if (string.Equals(columns[i].GetColumnName(), name, StringComparison.OrdinalIgnoreCase) && (qualifier == null || IsOf(i, qualifier)))
                         return i;
                 }
-                throw new ArgumentException("The column " + (qualifier == null ? "" : qualifier + ".") + name + " does not exist.");
+                throw new KeyNotFoundException("The column " + (qualifier == null ? "" : qualifier + ".") + name + " does not exist.");
             }
 
             public SqlValue Value(object[] row, int i)
@@ -381,7 +381,7 @@ namespace EvdeFen.Sql
                     string name = ((SqlValueExpression)expr).GetParameterName();
                     QueryParameter parameter = _parameters == null ? null : _parameters.Get(name);
                     if (parameter == null)
-                        throw new ArgumentException("Unable to bind the parameter: " + name + ".");
+                        throw new KeyNotFoundException("Unable to bind the parameter: " + name + ".");
                     return new SqlValueExpression(new SqlValue(parameter.GetDataType(), parameter.GetOriginalValue()));
                 }
                 return base.Visit(expr);
