@@ -99,7 +99,7 @@ namespace RssDataProvider
             {
                 return base.ExecuteQuery(sqlQuery, parameters, behavior);
             }
-            IResultSet result = new SqlMemoryQuery(next, false).ExecuteQuery(sqlQuery, parameters, behavior);
+            IResultSet result = new SqlMemoryQuery(next, false, false).ExecuteQuery(sqlQuery, parameters, behavior);
             List<FeedColumn> columns = new List<FeedColumn>();
             foreach (ColumnInfo c in result.GetMetadata())
             {

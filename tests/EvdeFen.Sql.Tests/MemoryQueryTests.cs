@@ -35,7 +35,7 @@ namespace EvdeFen.Sql.Tests
         {
             QueryParameterCollection parameters = new QueryParameterCollection();
             parameters.Add(new QueryParameter("@kind", ColumnInfo.DATA_TYPE_VARCHAR, "Office"));
-            IResultSet result = new SqlMemoryQuery(tables, true).ExecuteQuery(new SQLQuery(SqlParser.Parse(sql), 1), parameters, 0);
+            IResultSet result = new SqlMemoryQuery(tables, true, false).ExecuteQuery(new SQLQuery(SqlParser.Parse(sql), 1), parameters, 0);
             names = result.GetMetadata().Select(c => c.GetColumnAlias()).ToArray();
             List<object[]> rows = new List<object[]>();
             while (result.Next())

@@ -204,6 +204,42 @@ namespace SharePoint.Tests
                 Assert.False(reader.Read());
             }
         }
+        private static List<string> Rows(SharePointConnection connection, string sql)
+        {
+            List<string> rows = new List<string>();
+            using (SharePointDataReader reader = Run(connection, sql))
+            {
+                while (reader.Read()) rows.Add(string.Join(" ", Enumerable.Range(0, reader.FieldCount).Select(i => Convert.ToString(reader[i], System.Globalization.CultureInfo.InvariantCulture))));
+            }
+            return rows;
+        }
+
+        [Fact]
+        public void GroupByDistinctAndAJoinOfTwoListsRunInMemory()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            {
+                server.Lists["Contacts"].Add(new Dictionary<string, string> { { "ID", "1" }, { "Title", "Ann" }, { "Task", "Write" } });
+                server.Lists["Contacts"].Add(new Dictionary<string, string> { { "ID", "2" }, { "Title", "Cid" }, { "Task", "Plan" } });
+                server.Fields["Contacts"] = new List<Dictionary<string, string>> {
+                    new Dictionary<string, string> { { "Name", "ID" }, { "DisplayName", "ID" }, { "Type", "Counter" } },
+                    new Dictionary<string, string> { { "Name", "Title" }, { "DisplayName", "Title" }, { "Type", "Text" } },
+                    new Dictionary<string, string> { { "Name", "Task" }, { "DisplayName", "Task" }, { "Type", "Text" } } };
+                using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+                {
+                    Assert.Equal(new[] { "Read 1 0.9", "Write 2 1.4" }, Rows(connection, "SELECT Title, COUNT(*) AS Items, SUM([% Complete]) AS Done FROM [Tasks] GROUP BY Title ORDER BY Title"));
+                    Assert.Equal(new[] { "Write", "Read" }, Rows(connection, "SELECT DISTINCT Title FROM [Tasks]"));
+                    // The CAML sorts by columns only: the lists' evaluation (CamlQueryEvaluator) answers Partial and the order is taken here.
+                    Assert.Equal(new[] { "3", "2", "1" }, Rows(connection, "SELECT ID FROM [Tasks] ORDER BY 0 - ID"));
+                    Assert.Equal(new[] { "Ann 1", "Ann 2", "Cid " }, Rows(connection, "SELECT c.Title AS Contact, t.ID FROM [Contacts] c LEFT JOIN [Tasks] t ON t.Title = c.Task ORDER BY c.ID, t.ID"));
+                }
+                using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server) + "Support Enhanced SQL=false;"))
+                {
+                    Assert.Contains("Joins and GROUP BY are not evaluated here", Assert.ThrowsAny<Exception>(() => Run(connection, "SELECT Title, COUNT(*) FROM [Tasks] GROUP BY Title")).Message);
+                }
+            }
+        }
+
         private static int Change(SharePointConnection connection, string sql)
         {
             connection.Open();

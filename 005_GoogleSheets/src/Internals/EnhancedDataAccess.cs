@@ -19,7 +19,7 @@ namespace GoogleSheets {
 			SqlSelectStatement select = sqlQuery.GetQuery().GetSelect() as SqlSelectStatement;
 			if (select == null || select.GetTableName() == null || select.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
 				return base.ExecuteQuery(sqlQuery, parameters, behavior);
-			return new SqlMemoryQuery(next, true).ExecuteQuery(sqlQuery, parameters, behavior);
+			return new SqlMemoryQuery(next, true, false).ExecuteQuery(sqlQuery, parameters, behavior);
 		}
 	}
 }

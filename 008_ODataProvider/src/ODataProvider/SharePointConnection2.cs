@@ -889,7 +889,8 @@ namespace ODataProvider
 				return (IDataAccess)Activator.CreateInstance(accessType);
 			}
 
-			return ConfigAccess.l(this, options);
+			IDataAccess access = ConfigAccess.l(this, options);
+			return options == EvdeFen.Sql.DataAccessOptions.EnhancedQuery ? new EnhancedDataAccess(this, access) : access;
 		}
 
 		public string GetInstanceId()

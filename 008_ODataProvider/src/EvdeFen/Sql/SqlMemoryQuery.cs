@@ -18,12 +18,18 @@ namespace EvdeFen.Sql
         private static readonly string[] AggregateNames = { "COUNT", "SUM", "AVG", "MIN", "MAX" };
         private readonly IDataAccess _source;
         private readonly bool _sendsCriteria;
+        private readonly bool _appliesCriteria;
 
-        /// <summary>source reads the tables; sendsCriteria: a query of one table sends its WHERE along.</summary>
-        public SqlMemoryQuery(IDataAccess source, bool sendsCriteria)
+        /// <summary>
+        /// source reads the tables; sendsCriteria: a query of one table sends its WHERE along;
+        /// appliesCriteria: the source then gives only the rows the WHERE holds for (its WHERE may
+        /// name input columns the rows lack), so it is not evaluated again here.
+        /// </summary>
+        public SqlMemoryQuery(IDataAccess source, bool sendsCriteria, bool appliesCriteria)
         {
             _source = source;
             _sendsCriteria = sendsCriteria;
+            _appliesCriteria = sendsCriteria && appliesCriteria;
         }
 
         /// <summary>True when a SELECT has what a table request can't take: a join, GROUP BY, HAVING, DISTINCT, an aggregate, or a computed or aliased item.</summary>
@@ -42,10 +48,11 @@ namespace EvdeFen.Sql
         public IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
-            Rows from = Read(sqlQuery, select, select.GetTable(), !select.IsJoinQuery() && _sendsCriteria, parameters, behavior);
+            bool single = !select.IsJoinQuery();
+            Rows from = Read(sqlQuery, select, select.GetTable(), single && _sendsCriteria, parameters, behavior);
             foreach (SqlJoin join in select.GetJoins())
                 from = Join(from, Read(sqlQuery, select, join.GetTable(), false, parameters, behavior), join, parameters);
-            if (select.GetCriteria() != null)
+            if (select.GetCriteria() != null && !(single && _appliesCriteria))
                 from.values = from.values.FindAll(row => IsTrue(new Binder(from, row, null, parameters).Evaluate(select.GetCriteria())));
 
             SqlCollection<SqlExpression> groupBy = select.GetGroupBy() ?? new SqlCollection<SqlExpression>();

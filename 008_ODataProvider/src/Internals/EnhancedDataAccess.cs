@@ -1,0 +1,41 @@
+using System;
+using EvdeFen.Sql;
+
+namespace ODataProvider
+{
+	internal static partial class ConfigAccess
+	{
+		/// <summary>The lists' query evaluation: what the CAML of a SOAP list query carries (RestProviderOptions sets the REST one over it).</summary>
+		static ConfigAccess()
+		{
+			v.Config(DbOptions.QueryEvaluation, typeof(CamlQueryEvaluator));
+		}
+	}
+
+	/// <summary>
+	/// The enhanced SQL layer over the data access (SupportEnhancedSQL): a SELECT of the site's
+	/// tables that has a join, GROUP BY, HAVING, DISTINCT, an aggregate or a computed or aliased
+	/// item, or whose query evaluation answers Partial, runs in memory (the engine's
+	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE, which the
+	/// CAML carries as far as it can and the data access applies). Other statements and the sys_
+	/// tables go on unchanged.
+	/// </summary>
+	internal sealed class EnhancedDataAccess : ProxyIDataAccess
+	{
+		public EnhancedDataAccess(SharePointConnection2 connection, IDataAccess next) : base(connection, next)
+		{
+		}
+
+		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
+		{
+			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
+			if (!(select is SqlSelectStatement) || select.GetTable() == null || select.GetTable().GetName() == null
+				|| ColumnInfoFactory.W(select.GetTable().GetName()).StartsWith("sys_", StringComparison.OrdinalIgnoreCase)
+				|| (!SqlMemoryQuery.IsEnhanced(select) && ((SharePointConnection2)connection).CreateQueryEvaluation().CanExecute(query).GetResultInfo() != ResultInfo.Partial))
+			{
+				return base.ExecuteQuery(query, parameters, behavior);
+			}
+			return new SqlMemoryQuery(next, true, true).ExecuteQuery(query, parameters, behavior);
+		}
+	}
+}
