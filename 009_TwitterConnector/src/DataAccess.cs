@@ -275,9 +275,22 @@ namespace Twitter.Connector
         public FilterDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
     }
 
+    /// <summary>
+    /// The expression layer of the enhanced-SQL chain (SupportEnhancedSQL): a SELECT with a join,
+    /// GROUP BY, HAVING, DISTINCT, an aggregate or a computed or aliased item runs in memory (the
+    /// engine's SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE).
+    /// </summary>
     internal class ExpressionDataAccess : ProxyIDataAccess
     {
         public ExpressionDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+        public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
+        {
+            SqlQueryStatement select = sqlQuery.GetQuery() == null ? null : sqlQuery.GetQuery().GetSelect();
+            if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select))
+                return new SqlMemoryQuery(next, true, false).ExecuteQuery(sqlQuery, parameters, behavior);
+            return base.ExecuteQuery(sqlQuery, parameters, behavior);
+        }
     }
 
     internal class ResultDataAccess : ProxyIDataAccess

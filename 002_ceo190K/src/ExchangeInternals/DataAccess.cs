@@ -221,8 +221,23 @@ namespace ceo190K {
 		public HA(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 	}
 
+	/// <summary>
+	/// The enhanced-SQL layer (SupportEnhancedSQL): a SELECT with a join, GROUP BY, HAVING,
+	/// DISTINCT, an aggregate or a computed or aliased item runs in memory (the engine's
+	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE); other
+	/// statements go on as they are (the schema's query evaluation answers Partial also for
+	/// statements the service runs whole, e.g. Graph's flattened columns, so it is not asked).
+	/// </summary>
 	internal class IPE : ProxyIDataAccess {
 		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
+			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
+			if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select)) {
+				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
+			}
+			return base.ExecuteQuery(query, parameters, behavior);
+		}
 	}
 
 	internal class YV : ProxyIDataAccess {

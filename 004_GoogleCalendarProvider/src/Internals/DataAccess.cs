@@ -311,13 +311,18 @@ namespace GoogleCalendarProvider {
 
 	/// <summary>
 	/// The layer of the enhanced-SQL chain (SupportEnhancedSQL): it writes each query the chain
-	/// runs to the connection's log before it runs.
+	/// runs to the connection's log before it runs. A SELECT with a join, GROUP BY, HAVING,
+	/// DISTINCT, an aggregate or a computed or aliased item runs in memory (the engine's
+	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE).
 	/// </summary>
 	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess, vem {
 		public ProtocolTracingStreamBuilder(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			((NativeConnection2)connection).RC(MessageFormatter2.D("Executing query: [{0}].", query.GetQuery().GetOriginal()), 2);
+			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
+			if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select))
+				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			return base.ExecuteQuery(query, parameters, behavior);
 		}
 	}
