@@ -58,6 +58,24 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
+		public void GroupByDistinctAndAJoinOfEventsAndCalendarsRunInMemory() {
+			string metadata = Metadata.Replace("<Property Name=\"isAllDay\" Type=\"Edm.Boolean\" />", "<Property Name=\"reminderMinutesBeforeStart\" Type=\"Edm.Int32\" /><Property Name=\"calendarId\" Type=\"Edm.String\" />")
+				.Replace("<EntityContainer", "<EntityType Name=\"calendar\"><Key><PropertyRef Name=\"id\" /></Key><Property Name=\"id\" Type=\"Edm.String\" Nullable=\"false\" /><Property Name=\"name\" Type=\"Edm.String\" /></EntityType><EntityContainer");
+			string events = "{\"value\":[{\"id\":\"E1\",\"subject\":\"Launch\",\"reminderMinutesBeforeStart\":15,\"calendarId\":\"C1\"},{\"id\":\"E2\",\"subject\":\"Launch\",\"reminderMinutesBeforeStart\":30,\"calendarId\":\"C1\"},"
+				+ "{\"id\":\"E3\",\"subject\":\"Review\",\"calendarId\":\"C2\"}]}";
+			string calendars = "{\"value\":[{\"id\":\"C1\",\"name\":\"Work\"},{\"id\":\"C2\",\"name\":\"Home\"}]}";
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", metadata }
+				: new[] { "application/json", request.Contains("me/calendars") ? calendars : events })) {
+				Connection connection = Open(graph.Url);
+				List<Dictionary<string, object>> rows = Rows(connection, "SELECT subject, COUNT(*) AS n, SUM(reminderMinutesBeforeStart) AS minutes FROM Events GROUP BY subject ORDER BY subject");
+				Assert.Equal(new object[] { "Launch", 2, 45m, "Review", 1, null }, new[] { rows[0]["subject"], rows[0]["n"], rows[0]["minutes"], rows[1]["subject"], rows[1]["n"], rows[1]["minutes"] });
+				Assert.Equal(new object[] { "Launch", "Review" }, Rows(connection, "SELECT DISTINCT subject FROM Events").ConvertAll(r => r["subject"]));
+				rows = Rows(connection, "SELECT e.id, c.name FROM Events e JOIN Calendars c ON e.calendarId = c.id ORDER BY e.id");
+				Assert.Equal(new object[] { "Work", "Work", "Home" }, rows.ConvertAll(r => r["name"]));
+			}
+		}
+
+		[Fact]
 		public void InsertUpdateAndDeleteOnEventsSendTheEntityAsJsonToItsGraphUrl() {
 			List<string> bodies = new List<string>();
 			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata }

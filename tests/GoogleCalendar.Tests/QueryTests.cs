@@ -58,6 +58,38 @@ namespace GoogleCalendar.Tests
             }
         }
 
+        /// <summary>Under SupportEnhancedSQL (on by default) GROUP BY, DISTINCT and a join of a calendar with Calendars run in memory.</summary>
+        [Fact]
+        public void GroupByDistinctAndAJoinWithCalendarsRunInMemory()
+        {
+            string events = Events.Replace("\"summary\":\"Planning\",", "\"summary\":\"Planning\",\"sequence\":2,").Replace("\"summary\":\"Holiday\",", "\"summary\":\"Holiday\",\"sequence\":1,")
+                .Replace("]}", ",{\"id\":\"e3\",\"summary\":\"Planning\",\"sequence\":3,\"start\":{\"dateTime\":\"2019-01-05T09:00:00Z\"},\"end\":{\"dateTime\":\"2019-01-05T10:00:00Z\"}}]}");
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null))
+            {
+                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+                ObjectDictionary settings = new ObjectDictionary();
+                settings["OAuthAccessToken"] = "test-token";
+                settings["ProxyServer"] = "127.0.0.1";
+                settings["ProxyPort"] = server.Port.ToString();
+                settings["SSLServerCert"] = server.Thumbprint;
+                connection.SetProperties(settings);
+                System.Func<string, DataTable> select = sql =>
+                {
+                    DataTable table = new DataTable();
+                    table.Load(new GoogleCalendarDataReader(connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, sql).Execute(new QueryParameterCollection()), "Work", 0));
+                    return table;
+                };
+
+                DataTable grouped = select("SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
+                Assert.Equal(new[] { "Holiday 1 1", "Planning 2 5" }, grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"] + " " + r["Sequences"]).ToArray());
+                Assert.Equal(new[] { "Planning", "Holiday" }, select("SELECT DISTINCT Summary FROM [Work]").Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
+                DataTable joined = select("SELECT e.Id, c.Summary AS Calendar FROM [Work] e JOIN [Calendars] c ON e.CalendarId = c.Id ORDER BY e.Id");
+                Assert.Equal(new[] { "e1 Work", "e2 Work", "e3 Work" }, joined.Rows.Cast<DataRow>().Select(r => r["Id"] + " " + r["Calendar"]).ToArray());
+            }
+        }
+
         /// <summary>
         /// The RefreshOAuthAccessToken procedure, run as the add-in would through EXEC: its script
         /// sets grant_type REFRESH and calls the OAuth operation, which posts the refresh token with
