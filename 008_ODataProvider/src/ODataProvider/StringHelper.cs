@@ -272,6 +272,9 @@ namespace ODataProvider
 		/// <summary>The options every data source starts from.</summary>
 		public static readonly EvdeFen.Sql.DbOptionBuilder v = new EvdeFen.Sql.DbOptionBuilder();
 
+		/// <summary>The connection asks the schemas' own options first (Schema=REST: RestProviderOptions).</summary>
+		static ConfigAccess() { v.Config(EvdeFen.Sql.DbOptions.ProviderOptionsExtensionClass, typeof(RestProviderOptions)); }
+
 		/// <summary>The options every data source starts from.</summary>
 		public static EvdeFen.Sql.DbOptionBuilder Instance { get { return v; } }
 
