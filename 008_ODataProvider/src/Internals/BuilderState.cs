@@ -17,6 +17,7 @@ namespace ODataProvider
 		{
 			this.names = new List<string>();
 			this.values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
+			this.cached = new CachedRow();
 		}
 
 		/// <summary>An item over the same names and values as the other (what one sets, the other reads).</summary>
@@ -24,10 +25,18 @@ namespace ODataProvider
 		{
 			this.names = shared.names;
 			this.values = shared.values;
+			this.cached = shared.cached;
 		}
-		private NameValueStore columnIndexes = new NameValueStore();
-		private EventQueue entries = new EventQueue();
-		private bool readOnly;
+
+		/// <summary>A row a reader passes as it is (read-only): its cells and the index of each column's cell, shared like the values.</summary>
+		private sealed class CachedRow
+		{
+			public NameValueStore Indexes = new NameValueStore();
+			public EventQueue Entries = new EventQueue();
+			public bool ReadOnly;
+		}
+
+		private readonly CachedRow cached;
 
 		private List<string> ValuesOf(string name, bool create)
 		{
@@ -36,6 +45,15 @@ namespace ODataProvider
 			// without it (title).
 			if (this.values.TryGetValue(name, out list)) return list;
 			if (!create && name.IndexOf(':') < 0) this.values.TryGetValue(SharePointConnectionBuilder.ProviderAlias + ":" + name, out list);
+			// A row passed as it is gives the cell of the column (a list for several values).
+			object index;
+			if (!create && list == null && this.cached.ReadOnly && this.cached.Indexes.TryGetValue(name, out index) && index is int && (int)index < this.cached.Entries.Count)
+			{
+				object cell = this.cached.Entries[(int)index];
+				list = new List<string>();
+				if (cell is EventQueue) foreach (object value in (EventQueue)cell) list.Add(value == null ? null : value.ToString());
+				else list.Add(cell == null ? null : cell.ToString());
+			}
 			if (create)
 			{
 				list = new List<string>();
@@ -110,13 +128,25 @@ namespace ODataProvider
 			{
 				this.names.Clear();
 				this.values.Clear();
+				this.cached.ReadOnly = false;
+				this.cached.Entries = new EventQueue();
+				this.cached.Indexes = new NameValueStore();
 				return;
 			}
 			if (this.values.Remove(name)) this.names.RemoveAll(delegate (string n) { return string.Equals(n, name, StringComparison.OrdinalIgnoreCase); });
 		}
 
-		/// <summary>The names, in the order first set.</summary>
-		public string[] Dw() { return this.names.ToArray(); }
+		/// <summary>The names set, in the order first set (not those of the cells of a row passed as it is).</summary>
+		internal string[] SetNames() { return this.names.ToArray(); }
+
+		/// <summary>The names, in the order first set (and those of the cells of a row passed as it is).</summary>
+		public string[] Dw()
+		{
+			if (!this.cached.ReadOnly) return this.names.ToArray();
+			List<string> all = new List<string>(this.names);
+			foreach (string name in this.cached.Indexes.Keys) if (!this.values.ContainsKey(name)) all.Add(name);
+			return all.ToArray();
+		}
 
 		/// <summary>The values under the name; for "*" the names.</summary>
 		public string[] Do(string name)
@@ -135,25 +165,36 @@ namespace ODataProvider
 				list.Clear();
 				list.AddRange(other.values[name]);
 			}
+			// A row passed as it is gives its cells as named values.
+			if (other.cached.ReadOnly)
+			{
+				foreach (string name in other.cached.Indexes.Keys)
+				{
+					if (other.values.ContainsKey(name)) continue;
+					List<string> list = this.ValuesOf(name, true);
+					list.Clear();
+					list.AddRange(other.ValuesOf(name, false) ?? new List<string>());
+				}
+			}
 		}
 
 		/// <summary>The column index map.</summary>
-		public NameValueStore DU() { return this.columnIndexes; }
+		public NameValueStore DU() { return this.cached.Indexes; }
 
 		/// <summary>Sets the column index map.</summary>
-		public void Dp(NameValueStore indexes) { this.columnIndexes = indexes; }
+		public void Dp(NameValueStore indexes) { this.cached.Indexes = indexes; }
 
 		/// <summary>The entries of the result.</summary>
-		public EventQueue Dg() { return this.entries; }
+		public EventQueue Dg() { return this.cached.Entries; }
 
 		/// <summary>Sets the entries of the result.</summary>
-		public void Dz(EventQueue list) { this.entries = list; }
+		public void Dz(EventQueue list) { this.cached.Entries = list; }
 
 		/// <summary>Sets the read-only flag.</summary>
-		public void DB(bool value) { this.readOnly = value; }
+		public void DB(bool value) { this.cached.ReadOnly = value; }
 
 		/// <summary>The read-only flag.</summary>
-		public bool Dx() { return this.readOnly; }
+		public bool Dx() { return this.cached.ReadOnly; }
 
 		// The readable names the script runtime's operations (jSt.cs, BusItemCaller) call.
 

@@ -106,7 +106,8 @@ namespace ODataProvider
 
 		public TextDecoder(string encoding, ITextSink sink)
 		{
-			this.decoder = Encoding.GetEncoding(encoding).GetDecoder();
+			// "UTF8" is the Java name of UTF-8, which the encoding table does not hold.
+			this.decoder = (string.Equals(encoding, "UTF8", StringComparison.OrdinalIgnoreCase) ? Encoding.UTF8 : Encoding.GetEncoding(encoding)).GetDecoder();
 			this.sink = sink;
 		}
 

@@ -190,16 +190,21 @@ namespace ODataProvider
 		{
 			if (callback == null) return;
 			PropertyBag copy = new PropertyBag();
-			foreach (string name in item.Item.Dw())
+			foreach (string name in item.Item.SetNames())
 			{
 				string target = name.Length > 0 && name.IndexOf(':') < 0 ? SharePointConnectionBuilder.ProviderAlias + ":" + name : name;
 				foreach (string value in item.Item.Do(name)) copy.Item.AH(target, value);
 			}
 			MethodInfo receive = Array.Find(callback.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance), m => m.ReturnType == typeof(void) && m.GetParameters().Length == 1 && m.GetParameters()[0].ParameterType == typeof(BuilderState));
 			if (receive == null) throw new CompileException("mirorel:call", "The callback " + callback.GetType().Name + " takes no items.");
+			// A row a reader passes as it is keeps its cells.
+			ArgumentWrapper received = new ArgumentWrapper(copy);
+			received.DB(item.Item.Dx());
+			received.Dz(item.Item.Dg());
+			received.Dp(item.Item.DU());
 			try
 			{
-				receive.Invoke(callback, new object[] { new ArgumentWrapper(copy) });
+				receive.Invoke(callback, new object[] { received });
 			}
 			catch (TargetInvocationException e)
 			{
