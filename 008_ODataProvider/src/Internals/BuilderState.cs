@@ -94,9 +94,14 @@ namespace ODataProvider
 			return list == null ? 0 : list.Count;
 		}
 
-		/// <summary>Sets the value under the name (in place of any there).</summary>
+		/// <summary>Sets the value under the name (in place of any there); a name ending in # adds it as the next value under the name.</summary>
 		public void AI(string name, string value)
 		{
+			if (name.Length > 1 && name.EndsWith("#"))
+			{
+				this.AH(name.Substring(0, name.Length - 1), value);
+				return;
+			}
 			List<string> list = this.ValuesOf(name, true);
 			list.Clear();
 			list.Add(value);
@@ -165,16 +170,13 @@ namespace ODataProvider
 				list.Clear();
 				list.AddRange(other.values[name]);
 			}
-			// A row passed as it is gives its cells as named values.
+			// A row passed as it is brings its cells and their indexes (read when a name is asked:
+			// the reader may still name more of them).
 			if (other.cached.ReadOnly)
 			{
-				foreach (string name in other.cached.Indexes.Keys)
-				{
-					if (other.values.ContainsKey(name)) continue;
-					List<string> list = this.ValuesOf(name, true);
-					list.Clear();
-					list.AddRange(other.ValuesOf(name, false) ?? new List<string>());
-				}
+				this.cached.ReadOnly = true;
+				this.cached.Entries = other.cached.Entries;
+				this.cached.Indexes = other.cached.Indexes;
 			}
 		}
 

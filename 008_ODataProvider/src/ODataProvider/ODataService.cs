@@ -329,8 +329,7 @@ namespace ODataProvider {
 			AddResponseHeader(rText);
 			AddODataVersion(rText);
 
-			// The insert body is built from the parsed properties only when "postdata" is set; the
-			// value itself is replaced by the built entry.
+			// The insert body is built from the parsed properties when no "postdata" is given.
 			string prefix = GetLink(Context);
 			//Add the headers, create the response and return it
 			if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
@@ -339,7 +338,7 @@ namespace ODataProvider {
 				rText.lJ("application/json");
 			}
 
-			if (!StringHelper.GD(pd)) {
+			if (StringHelper.GD(pd)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
 				} else {
@@ -455,8 +454,8 @@ namespace ODataProvider {
 				rText.lJ("application/json");
 			}
 			
-			//Construct the post data or content
-			if (!StringHelper.GD(pd)) {
+			//Construct the post data or content (when none is given)
+			if (StringHelper.GD(pd)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					// XML updates pass the entity URL into the entry; JSON updates pass none and
 					// use the "insert" mode.
