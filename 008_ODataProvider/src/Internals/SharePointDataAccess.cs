@@ -7,9 +7,10 @@ namespace ODataProvider
 {
 	internal static partial class ConfigAccess
 	{
-		/// <summary>The data access chain of a data connection: the site's lists and their items.</summary>
+		/// <summary>The data access chain of a data connection: the site's lists and their items, over the services of the connection's schema (SOAP, REST).</summary>
 		public static IDataAccess l(SharePointConnection2 connection, DataAccessOptions options)
 		{
+			if (StringHelper.sN(connection.GetConnectionProperty("schema"), "REST")) return new RestDataAccess(connection);
 			return new SharePointDataAccess(connection, options);
 		}
 	}
@@ -388,7 +389,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The columns the select list names (all for *), as the list's columns describe them.</summary>
-		private static ColumnInfo[] Project(SqlQueryStatement select, ColumnInfo[] columns)
+		internal static ColumnInfo[] Project(SqlQueryStatement select, ColumnInfo[] columns)
 		{
 			List<ColumnInfo> picked = new List<ColumnInfo>();
 			foreach (SqlColumn column in select.GetColumns())
