@@ -14,7 +14,9 @@ namespace SharePoint.Tests
     /// <summary>
     /// A small SharePoint SOAP service on 127.0.0.1 for the tests: it holds lists (title, id, rows
     /// of fields) and answers Lists.asmx GetListCollection with them and GetListItems with the rows
-    /// of the named list that match its CAML query. It records each request (path, SOAPAction, body).
+    /// of the named list that match its CAML query; under _api, the same lists over OData (Atom) and
+    /// the libraries' files. It
+    /// records each request (path, SOAPAction, body, method, query, authorization).
     /// </summary>
     internal sealed class LocalSharePointServer : IDisposable
     {
@@ -23,6 +25,9 @@ namespace SharePoint.Tests
             public string Path;
             public string SoapAction;
             public string Body;
+            public string Method;
+            public string Query;
+            public string Authorization;
         }
 
         private readonly HttpListener listener = new HttpListener();
@@ -45,6 +50,9 @@ namespace SharePoint.Tests
 
         /// <summary>The versions of a document, under its path ("Library/file"), each as the attributes of a result (version, url, created, createdBy, size, comments).</summary>
         public readonly Dictionary<string, List<Dictionary<string, string>>> Versions = new Dictionary<string, List<Dictionary<string, string>>>();
+
+        /// <summary>The files of the site's libraries, under their server-relative paths (/Library/file).</summary>
+        public readonly Dictionary<string, string> Files = new Dictionary<string, string>();
 
         /// <summary>When set ("user:password"), requests must carry these Basic credentials, or get 401.</summary>
         public string BasicCredentials;
@@ -78,7 +86,8 @@ namespace SharePoint.Tests
         {
             string body;
             using (StreamReader reader = new StreamReader(context.Request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
-            Request request = new Request { Path = context.Request.Url.AbsolutePath, SoapAction = context.Request.Headers["SOAPAction"], Body = body };
+            Request request = new Request { Path = context.Request.Url.AbsolutePath, SoapAction = context.Request.Headers["SOAPAction"], Body = body,
+                Method = context.Request.Headers["X-HTTP-Method"] ?? context.Request.HttpMethod, Query = Uri.UnescapeDataString(context.Request.Url.Query), Authorization = context.Request.Headers["Authorization"] };
             lock (Requests) Requests.Add(request);
             if (BasicCredentials != null)
             {
@@ -94,6 +103,7 @@ namespace SharePoint.Tests
                     return;
                 }
             }
+            if (request.Path.Contains("/_api/")) { Rest(context, request); return; }
             string action = (request.SoapAction ?? "").Trim('"');
             string method = action.Substring(action.LastIndexOf('/') + 1);
             string result;
@@ -121,6 +131,154 @@ namespace SharePoint.Tests
             context.Response.ContentLength64 = data.Length;
             context.Response.OutputStream.Write(data, 0, data.Length);
             context.Response.Close();
+        }
+
+        /// <summary>
+        /// The site's _api OData service, in Atom: the service document, the lists (lists), the
+        /// metadata ($metadata), the items of a list (Web/Lists(guid'...')/Items) and a file's content.
+        /// </summary>
+        private void Rest(HttpListenerContext context, Request request)
+        {
+            string api = request.Path.Substring(request.Path.IndexOf("/_api/") + 6);
+            string result;
+            int status = 200;
+            string type = "application/atom+xml;charset=utf-8";
+            System.Text.RegularExpressions.Match items = ItemsPath.Match(api);
+            if (api == "") result = "<?xml version=\"1.0\" encoding=\"utf-8\"?><service xml:base=\"" + Url + "_api/\" xmlns=\"http://www.w3.org/2007/app\" xmlns:atom=\"http://www.w3.org/2005/Atom\"><workspace><atom:title>Default</atom:title><collection href=\"Lists\"><atom:title>Lists</atom:title></collection></workspace></service>";
+            else if (api == "lists") result = Feed(Lists.Keys.Select(name => Entry("Web/Lists(guid'" + ListId(name) + "')", "SP.List",
+                "<d:Title>" + Esc(name) + "</d:Title><d:ItemCount m:type=\"Edm.Int32\">" + Lists[name].Count + "</d:ItemCount><d:EntityTypeName>" + Esc(name) + "List</d:EntityTypeName><d:ListItemEntityTypeFullName>SP.Data." + Esc(name) + "ListItem</d:ListItemEntityTypeFullName>")));
+            else if (api == "$metadata") { result = Metadata(); type = "application/xml;charset=utf-8"; }
+            else if (items.Success) result = Items(items, request.Method, request.Body, context.Request.QueryString, out status);
+            else if (Files.ContainsKey(FilePath.Match(Uri.UnescapeDataString(api)).Groups[1].Value)) { result = Files[FilePath.Match(Uri.UnescapeDataString(api)).Groups[1].Value]; type = "application/octet-stream"; }
+            else { status = 404; result = RestError("Resource not found for the segment '" + api + "'."); }
+            if (result.StartsWith("{")) type = "application/json";
+            byte[] data = Encoding.UTF8.GetBytes(result);
+            context.Response.StatusCode = status;
+            context.Response.ContentType = type;
+            context.Response.OutputStream.Write(data, 0, data.Length);
+            context.Response.Close();
+        }
+
+        private static string RestError(string message)
+        {
+            return "{\"error\":{\"code\":\"-1\",\"message\":{\"lang\":\"en-US\",\"value\":\"" + message + "\"}}}";
+        }
+
+        private static readonly System.Text.RegularExpressions.Regex FilePath = new System.Text.RegularExpressions.Regex(@"^web/GetFileByServerRelativeUrl\('([^']+)'\)/\$value$");
+
+        private static readonly System.Text.RegularExpressions.Regex ItemsPath = new System.Text.RegularExpressions.Regex(@"^Web/Lists\(guid'([^']+)'\)/Items(?:\((\d+)\))?$");
+
+        /// <summary>
+        /// The items of the list that $filter lets through, $top of them, with the $select fields
+        /// (Id is the item's ID); one item by its ID; POST adds the item of the entry's properties
+        /// with the next ID, MERGE or PATCH sets them, DELETE removes the item.
+        /// </summary>
+        private string Items(System.Text.RegularExpressions.Match path, string method, string body, System.Collections.Specialized.NameValueCollection query, out int status)
+        {
+            status = 200;
+            string list = Lists.Keys.FirstOrDefault(name => ListId(name) == path.Groups[1].Value);
+            Dictionary<string, string> item = list == null || !path.Groups[2].Success ? null : Lists[list].FirstOrDefault(row => row["ID"] == path.Groups[2].Value);
+            if (list == null || path.Groups[2].Success && item == null) { status = 404; return RestError("Item does not exist."); }
+            string href = "Web/Lists(guid'" + path.Groups[1].Value + "')/Items";
+            Func<Dictionary<string, string>, string[], string> entry = (row, select) => Entry(href + "(" + row["ID"] + ")", "SP.Data." + list + "ListItem",
+                string.Concat(row.Select(f => new KeyValuePair<string, string>(f.Key == "ID" ? "Id" : f.Key, f.Value)).Where(f => select == null || select.Contains(f.Key)).Select(f => "<d:" + f.Key + ">" + Esc(f.Value) + "</d:" + f.Key + ">")));
+            if (method == "DELETE") { Lists[list].Remove(item); status = 204; return ""; }
+            if (method == "POST" || method == "MERGE" || method == "PATCH")
+            {
+                XNamespace d = "http://schemas.microsoft.com/ado/2007/08/dataservices";
+                if (item == null)
+                {
+                    item = new Dictionary<string, string> { { "ID", (Lists[list].Select(r => int.Parse(r["ID"])).DefaultIfEmpty(0).Max() + 1).ToString() } };
+                    Lists[list].Add(item);
+                    status = 201;
+                }
+                else status = 204;
+                foreach (XElement value in XElement.Parse(body).Descendants().Where(e => e.Name.Namespace == d)) item[value.Name.LocalName] = value.Value;
+                return status == 204 ? "" : Document(entry(item, null));
+            }
+            string[] fields = query["$select"] == null ? null : query["$select"].Split(',');
+            if (item != null) return Document(entry(item, fields));
+            IEnumerable<Dictionary<string, string>> rows = Lists[list].Where(row => query["$filter"] == null || Filter(query["$filter"], row));
+            if (query["$top"] != null) rows = rows.Take(int.Parse(query["$top"]));
+            return Feed(rows.Select(row => entry(row, fields)));
+        }
+
+        private const string AtomNamespaces = " xmlns=\"http://www.w3.org/2005/Atom\" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\" xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\"";
+
+        /// <summary>An entry as a document of its own.</summary>
+        private string Document(string entry)
+        {
+            return "<?xml version=\"1.0\" encoding=\"utf-8\"?>" + entry.Replace("<entry>", "<entry xml:base=\"" + Url + "_api/\"" + AtomNamespaces + ">");
+        }
+
+        /// <summary>Evaluates an OData $filter of comparisons (eq, ne, gt, ge, lt, le) joined by and/or on an item (Id is its ID).</summary>
+        private static bool Filter(string filter, Dictionary<string, string> row)
+        {
+            string[] ors = System.Text.RegularExpressions.Regex.Split(filter, " or ");
+            if (ors.Length > 1) return ors.Any(f => Filter(f, row));
+            string[] ands = System.Text.RegularExpressions.Regex.Split(filter, " and ");
+            if (ands.Length > 1) return ands.All(f => Filter(f, row));
+            System.Text.RegularExpressions.Match c = System.Text.RegularExpressions.Regex.Match(filter.Trim('(', ')', ' '), @"^(\w+) (eq|ne|gt|ge|lt|le) (?:'(.*)'|([\d.]+)[dmLf]?)$");
+            if (!c.Success) throw new InvalidOperationException("$filter " + filter);
+            string actual;
+            row.TryGetValue(c.Groups[1].Value == "Id" ? "ID" : c.Groups[1].Value, out actual);
+            if (actual == null) return false;
+            string expected = c.Groups[3].Success ? c.Groups[3].Value : c.Groups[4].Value;
+            double a, b;
+            int order = !c.Groups[3].Success && double.TryParse(actual, out a) && double.TryParse(expected, out b) ? a.CompareTo(b) : string.CompareOrdinal(actual, expected);
+            switch (c.Groups[2].Value)
+            {
+                case "eq": return order == 0;
+                case "ne": return order != 0;
+                case "gt": return order > 0;
+                case "ge": return order >= 0;
+                case "lt": return order < 0;
+                default: return order <= 0;
+            }
+        }
+
+        private string ListId(string name) { return (Lists.Keys.ToList().IndexOf(name) + 1).ToString("D8") + "-0000-0000-0000-000000000000"; }
+
+        private string Feed(IEnumerable<string> entries)
+        {
+            return "<?xml version=\"1.0\" encoding=\"utf-8\"?><feed xml:base=\"" + Url + "_api/\"" + AtomNamespaces + "><id>" + Url + "_api/</id><title /><updated>2024-01-01T00:00:00Z</updated>" + string.Concat(entries) + "</feed>";
+        }
+
+        private string Entry(string href, string category, string properties)
+        {
+            return "<entry><id>" + Url + "_api/" + href + "</id><category term=\"" + category + "\" scheme=\"http://schemas.microsoft.com/ado/2007/08/dataservices/scheme\" /><link rel=\"edit\" href=\"" + href + "\" /><title /><updated>2024-01-01T00:00:00Z</updated>"
+                + "<author><name /></author><content type=\"application/xml\"><m:properties>" + properties + "</m:properties></content></entry>";
+        }
+
+        /// <summary>The service's metadata: an entity type a list (SP.Data.{list}ListItem) with its fields, keyed by Id, and an entity set of it.</summary>
+        private string Metadata()
+        {
+            StringBuilder xml = new StringBuilder("<?xml version=\"1.0\" encoding=\"utf-8\"?><edmx:Edmx Version=\"1.0\" xmlns:edmx=\"http://schemas.microsoft.com/ado/2007/06/edmx\"><edmx:DataServices m:DataServiceVersion=\"3.0\" m:MaxDataServiceVersion=\"3.0\" xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">"
+                + "<Schema Namespace=\"SP.Data\" xmlns=\"http://schemas.microsoft.com/ado/2009/11/edm\">");
+            foreach (string list in Lists.Keys)
+            {
+                xml.Append("<EntityType Name=\"" + Esc(list) + "ListItem\"><Key><PropertyRef Name=\"Id\" /></Key><Property Name=\"Id\" Type=\"Edm.Int32\" Nullable=\"false\" />");
+                List<Dictionary<string, string>> fields;
+                if (Fields.TryGetValue(list, out fields))
+                    foreach (Dictionary<string, string> field in fields.Where(f => f["Type"] != "Counter"))
+                        xml.Append("<Property Name=\"" + Esc(field["Name"]) + "\" Type=\"" + EdmType(field["Type"]) + "\" />");
+                xml.Append("</EntityType>");
+            }
+            xml.Append("<EntityContainer Name=\"ListData\" m:IsDefaultEntityContainer=\"true\">");
+            foreach (string list in Lists.Keys) xml.Append("<EntitySet Name=\"" + Esc(list) + "\" EntityType=\"SP.Data." + Esc(list) + "ListItem\" />");
+            return xml.Append("</EntityContainer></Schema></edmx:DataServices></edmx:Edmx>").ToString();
+        }
+
+        private static string EdmType(string type)
+        {
+            switch (type)
+            {
+                case "Counter": case "Integer": return "Edm.Int32";
+                case "Number": return "Edm.Double";
+                case "DateTime": return "Edm.DateTime";
+                case "Boolean": return "Edm.Boolean";
+                default: return "Edm.String";
+            }
         }
 
         /// <summary>The versions of the document (GetVersions): the list, versioning and settings entries, then a result a version.</summary>

@@ -23,7 +23,7 @@ namespace SharePoint.Tests
             return "User=ann;Password=pw;Auth Scheme=NTLM;URL=" + server.Url + ";Share Point Edition=SharePoint On-Premise;";
         }
 
-        private static LocalSharePointServer TasksServer()
+        internal static LocalSharePointServer TasksServer()
         {
             LocalSharePointServer server = new LocalSharePointServer();
             server.Lists["Tasks"] = new List<Dictionary<string, string>> {
@@ -40,7 +40,7 @@ namespace SharePoint.Tests
         }
 
         /// <summary>Runs the text as the command would, on the data connection the public connection opened, and reads it with the public reader.</summary>
-        private static SharePointDataReader Run(SharePointConnection connection, string sql)
+        internal static SharePointDataReader Run(SharePointConnection connection, string sql)
         {
             connection.Open();
             SharePointConnection2 data = connection.GetConnectionSettings();
@@ -204,7 +204,7 @@ namespace SharePoint.Tests
                 Assert.False(reader.Read());
             }
         }
-        private static int Change(SharePointConnection connection, string sql)
+        internal static int Change(SharePointConnection connection, string sql)
         {
             connection.Open();
             SharePointConnection2 data = connection.GetConnectionSettings();
