@@ -3,15 +3,6 @@ using EvdeFen.Sql;
 
 namespace ODataProvider
 {
-	internal static partial class ConfigAccess
-	{
-		/// <summary>The lists' query evaluation: what the CAML of a SOAP list query carries (RestProviderOptions sets the REST one over it).</summary>
-		static ConfigAccess()
-		{
-			v.Config(DbOptions.QueryEvaluation, typeof(CamlQueryEvaluator));
-		}
-	}
-
 	/// <summary>
 	/// The enhanced SQL layer over the data access (SupportEnhancedSQL): a SELECT of the site's
 	/// tables that has a join, GROUP BY, HAVING, DISTINCT, an aggregate or a computed or aliased

@@ -272,8 +272,12 @@ namespace ODataProvider
 		/// <summary>The options every data source starts from.</summary>
 		public static readonly EvdeFen.Sql.DbOptionBuilder v = new EvdeFen.Sql.DbOptionBuilder();
 
-		/// <summary>The connection asks the schemas' own options first (Schema=REST: RestProviderOptions).</summary>
-		static ConfigAccess() { v.Config(EvdeFen.Sql.DbOptions.ProviderOptionsExtensionClass, typeof(RestProviderOptions)); }
+		/// <summary>The connection asks the schemas' own options first (Schema=REST: RestProviderOptions); the lists' query evaluation is what the CAML of a SOAP list query carries (RestProviderOptions sets the REST one over it).</summary>
+		static ConfigAccess()
+		{
+			v.Config(EvdeFen.Sql.DbOptions.ProviderOptionsExtensionClass, typeof(RestProviderOptions));
+			v.Config(EvdeFen.Sql.DbOptions.QueryEvaluation, typeof(CamlQueryEvaluator));
+		}
 
 		/// <summary>The options every data source starts from.</summary>
 		public static EvdeFen.Sql.DbOptionBuilder Instance { get { return v; } }
