@@ -18,7 +18,7 @@ Partial Friend Module EventHandler
         If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
         Dim Inputs As New Dictionary(Of String, Object) From {
             {"DataServer", DPFW.DataServer}, {"DataServerName", PresProps.Name},
-            {"DataConnections", PresProps.DataConnections}, {"Shape", SelectedShape()}}
+            {"DataConnections", PresProps.DataQueries}, {"Shape", SelectedShape()}}
         For Each Input As KeyValuePair(Of String, Object) In Inputs
             Dim P As PropertyInfo = OwnProperties(Dialog.GetType).Find(Function(p1) p1.Name = Input.Key)
             If Not P Is Nothing AndAlso P.CanWrite Then P.SetValue(Dialog, Input.Value, Nothing)
@@ -78,12 +78,12 @@ Partial Friend Module EventHandler
         Dim PresProps As New Presentation(ActivePresentation(), DPFW.DataServer)
         Dim f As New Connections
         f.DataConnections = PresProps.DataConnections
-        If f.ShowDialog() = DialogResult.OK Then PresProps.DataConnections = f.DataConnections
+        If f.ShowDialog() = DialogResult.OK Then PresProps.DataConnections = f.DataConnections : DPFW.DataServer.AddServer(PresProps)
     End Sub
 
     ''' <summary>
-    ''' Shows the progress dialog for the presentation's connections; its OK runs the refresh, and
-    ''' the data server's work events drive its rows.
+    ''' Shows the progress dialog for the presentation's connections: once it is up, the data server
+    ''' reads each connection again and its work events drive the rows; OK then updates the shapes.
     ''' </summary>
     Private Sub ShowConnectionsRefreshData(ByRef Done As Boolean)
         Done = True
@@ -92,7 +92,8 @@ Partial Friend Module EventHandler
         If Not DPFW.DataServer.Exists(PresProps.Name) Then DPFW.DataServer.AddServer(PresProps)
         Dim f As New OpenConnections
         f.DataServer = DPFW.DataServer
-        f.DataConnections = PresProps.DataConnections
+        f.DataConnections = PresProps.DataQueries
+        AddHandler f.Shown, Sub() DPFW.DataServer.Refresh(PresProps.Name, True)
         AddHandler DPFW.DataServer.WorkStarts, AddressOf f.WorkStarts
         AddHandler DPFW.DataServer.WorkStopsWithSuccess, AddressOf f.WorkStopsWithSuccess
         AddHandler DPFW.DataServer.WorkStopsWithError, AddressOf f.WorkStopsWithError
@@ -112,7 +113,7 @@ Partial Friend Module EventHandler
         If NoPresentation() Then Exit Sub
         Dim SlideProps As New Slide(ActivePresentation(), ActiveSlideIndex(), "")
         Dim f As New SlideProperties
-        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataConnections
+        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataQueries
         CopyProperties(SlideProps, f)
         f.Loaded()
         If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, SlideProps)
@@ -123,9 +124,9 @@ Partial Friend Module EventHandler
         If NoPresentation() Then Exit Sub
         Dim SlideProps As New Slide(ActivePresentation(), ActiveSlideIndex(), "")
         Dim f As New SlideScrolling
-        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataConnections
         f.Slide = Globals.DataPoint.Application.ActiveWindow.View.Slide
         f.OnSlideMaster = False
+        f.DataConnections = New Presentation(ActivePresentation(), DPFW.DataServer).DataQueries
         f.SlideDataConnections = SlideProps.SlideDataConnections
         f.Loaded()
         If f.ShowDialog() = DialogResult.OK Then SlideProps.SlideDataConnections = f.SlideDataConnections

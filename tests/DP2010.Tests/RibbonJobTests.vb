@@ -1,0 +1,119 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Xunit
+Imports Microsoft.Office.Core
+Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
+
+''' <summary>
+''' The ribbon's connection, slide and shape buttons on a presentation with an XML connection and
+''' query, and a text box on its first slide bound to the query.
+''' </summary>
+<Collection("Started add-in")>
+Public Class RibbonJobTests
+    Private ReadOnly _AddIn As StartedAddIn
+    Private ReadOnly _Pres As PowerPoint.Presentation
+    Private ReadOnly _Shp As PowerPoint.Shape
+    Private ReadOnly _File As String = Path.Combine(Path.GetTempPath(), "RibbonJobTests.xml")
+
+    Public Sub New(AddIn As StartedAddIn)
+        _AddIn = AddIn
+        _ProductCapabilities_ShowMessageBox = False
+        _ProductCapabilities_ShowFormTips = False
+        IO.File.WriteAllText(_File, "<Sales><Row><Region>North</Region></Row><Row><Region>South</Region></Row></Sales>")
+        _Pres = _AddIn.App.Presentations.Add()
+        _Pres.Slides.Add(1)
+        _Shp = _Pres.Slides(1).Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 10, 10, 200, 40)
+        Dim PresProps As New Presentation(_Pres, DPFW.DataServer)
+        PresProps.DataConnections = XMLQuery(1, "Sales file", "Sales")
+        Dim Textbox As New Design.Textbox(_Pres, _Shp, "")
+        Textbox.DataConnectionID = 2
+        Textbox.Column = "Region"
+        Textbox.RowNumber = 1
+        _AddIn.App.ActiveWindow.SelectShapes(_Shp)
+    End Sub
+
+    Private Function XMLQuery(ByVal ID As Double, ByVal Name As String, ByVal QueryName As String) As List(Of DataServer.DataConnection)
+        Dim Connection As New DataServer.DataConnection(_Pres, ID, "", DataServer.enumConnectionLevel.Connection, -1)
+        Connection.Type = DataServer.enumConnectionTypes.XMLFile
+        Connection.Name = Name
+        Connection.XMLFile.Filename = _File
+        Dim Query As New DataServer.DataConnection(_Pres, ID + 1, "", DataServer.enumConnectionLevel.Query, ID)
+        Query.Type = DataServer.enumConnectionTypes.XMLFile
+        Query.Name = QueryName
+        Query.XMLFile.Filename = _File
+        Query.XMLFile.DataTable = "Row"
+        Return New List(Of DataServer.DataConnection) From {Connection, Query}
+    End Function
+
+    ''' <summary>
+    ''' Clicks a ribbon button and, once the dialog of type T it opens is up, runs Answer on it and
+    ''' closes it if Answer left it open. Returns whether the dialog came up.
+    ''' </summary>
+    Private Shared Function Answer(Of T As Form)(ByVal Button As Microsoft.Office.Tools.Ribbon.RibbonButton, ByVal Answered As Action(Of T)) As Boolean
+        Dim Seen As Boolean = False
+        Dim Clicker As New Timer With {.Interval = 50}
+        AddHandler Clicker.Tick, Sub()
+                                     Dim d As T = Application.OpenForms.OfType(Of T).FirstOrDefault
+                                     If d Is Nothing OrElse Not d.Visible OrElse Seen Then Exit Sub
+                                     Seen = True
+                                     Answered(d)
+                                     If d.Visible Then d.Close()
+                                 End Sub
+        Clicker.Start()
+        Try
+            Button.PerformClick()
+        Finally
+            Clicker.Stop()
+        End Try
+        Return Seen
+    End Function
+
+    <Fact>
+    Public Sub TheShapeAndSlideDialogsListTheConnectionsByName()
+        Dim Ribbon As Ribbon = Globals.Ribbons.Ribbon1
+        Dim Listed As New List(Of String)
+        Assert.True(Answer(Of ShapeTextbox)(Ribbon.ButtonShapesTextbox, Sub(d) Listed.AddRange(d.ComboBoxConnections.Items.Cast(Of String))))
+        Assert.True(Answer(Of SlideProperties)(Ribbon.ButtonSlideProperties, Sub(d) Listed.AddRange(d.ComboBoxConnectionObjects.Items.Cast(Of String))))
+        Assert.Equal({"Sales file | Sales", "Sales file | Sales"}, Listed.ToArray())
+        _Pres.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SlideScrollingListsTheConnectionsInUseOnTheSlide()
+        Dim Listed As New List(Of String)
+        Assert.True(Answer(Of SlideScrolling)(Globals.Ribbons.Ribbon1.ButtonSlideScrolling, Sub(d) Listed.AddRange(d.ListBoxAvailableConnections.Items.Cast(Of String))))
+        Assert.Equal({"Sales file | Sales"}, Listed.ToArray())
+        _Pres.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AConnectionSavedInTheListIsOfferedToTheShapesAtOnce()
+        DPFW.DataServer.AddServer(New Presentation(_Pres, DPFW.DataServer))
+        Assert.True(Answer(Of Connections)(Globals.Ribbons.Ribbon1.ButtonConnections,
+                                           Sub(d)
+                                               d.DataConnections = XMLQuery(3, "More sales", "More")
+                                               d.OK_Button.PerformClick()
+                                           End Sub))
+        Assert.Equal({2.0, 4.0}, DPFW.DataServer.DataConnections(_Pres.FullName).Select(Function(c) c.ID).OrderBy(Function(i) i).ToArray())
+        _Pres.Close()
+    End Sub
+
+    <Fact>
+    Public Sub RefreshReadsTheDataAgainAndOKUpdatesTheShapes()
+        DPFW.DataServer.AddServer(New Presentation(_Pres, DPFW.DataServer))
+        Assert.Equal("North", DPFW.DataServer.GetData(_Pres.FullName, 2).Rows(0)("Region"))
+        IO.File.WriteAllText(_File, "<Sales><Row><Region>Nord</Region></Row><Row><Region>Zuid</Region></Row></Sales>")
+        Dim Status As String = Nothing, Spinning As Boolean = True
+        Assert.True(Answer(Of OpenConnections)(Globals.Ribbons.Ribbon1.ButtonConnectionsRefreshData,
+                                               Sub(d)
+                                                   Status = d.TableLayoutPanelDataConnections.GetControlFromPosition(2, 1).Text
+                                                   Spinning = d.TableLayoutPanelDataConnections.GetControlFromPosition(1, 1).Visible
+                                                   d.OK_Button.PerformClick()
+                                               End Sub))
+        Assert.StartsWith("2 record(s)", Status)
+        Assert.False(Spinning)
+        Assert.Equal("Nord", _Shp.TextFrame.TextRange.Text)
+        _Pres.Close()
+    End Sub
+
+End Class
