@@ -5,8 +5,8 @@
 Public Class JSONConnection
 
     Private _id As Double
-    ' The sign-in settings, edited in the Authentication dialog.
-    Private _Authentication As New Authentication
+    ' The sign-in settings, edited in the Authentication dialog; a new connection has none.
+    Private _Authentication As New Authentication With {.AuthenticationType = 0}
 
     Public Property DataConnection() As DataServer.DataConnection
         Get

@@ -10,9 +10,9 @@ Public Class MicrosoftOutlook
 
     Public Property DataConnection() As DataServer.DataConnection
         Get
-            ' Each read builds a new connection from the stored id and the current values. The id is
-            ' 0 if no connection was ever assigned.
-            Dim connection As New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Connection, -1)
+            ' Each read builds a new connection from the stored id and the current values, a query as
+            ' the connection list makes it. The id is 0 if no connection was ever assigned.
+            Dim connection As New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, _id, "", enumConnectionLevel.Query, -1)
             connection.Type = enumConnectionTypes.MicrosoftOutlook
             With connection.Microsoftoutlook
                 .FolderName = FolderName

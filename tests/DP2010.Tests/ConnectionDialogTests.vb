@@ -46,6 +46,51 @@ Public Class ConnectionDialogTests
         Assert.True(c.Level1Completed)
     End Sub
 
+    ''' <summary>
+    ''' Text files and RSS (v1) feeds are single connections in the list: their dialogs hand them
+    ''' back at connection level, and so they give their data.
+    ''' </summary>
+    <Fact>
+    Public Sub TextFileAndFeedConnectionsAsTheirDialogsHandThemBackGiveData()
+        Dim File As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.csv")
+        IO.File.WriteAllText(File, "Region;Amount" & vbLf & "North;5" & vbLf & "South;7" & vbLf & "East;9" & vbLf)
+        Dim d As New TextfileConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.TextFile, DataServer.enumConnectionLevel.Query), .File = File, .FirstRowContainsFieldNames = True, .Separator = ";"}
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(d, d.OK_Button))
+        Assert.Equal({"North", "South", "East"}, d.DataConnection.GetData().Rows.Cast(Of DataRow).Select(Function(r) r("Region")).ToArray())
+
+        Dim Feed As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.rss")
+        IO.File.WriteAllText(Feed, "<?xml version=""1.0""?><rss version=""2.0""><channel><title>News</title><item><title>First</title></item></channel></rss>")
+        Dim f As New RSSFeed With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.RSSFeed, DataServer.enumConnectionLevel.Query), .URL = Feed}
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(f, f.OK_Button))
+        Assert.Equal("First", f.DataConnection.GetData().Rows(0)("Title"))
+    End Sub
+
+    ''' <summary>
+    ''' The list's Add connection hands the JSON dialog a placeholder of another type; the new
+    ''' connection reads without authentication, so its query dialog lists the file's table.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewJSONConnectionReadsWithoutAuthenticationAndListsItsTable()
+        Dim File As String = Path.Combine(Path.GetTempPath, "ConnectionDialogTests.json")
+        IO.File.WriteAllText(File, "[{""city"":""Oslo""},{""city"":""Rome""},{""city"":""Gent""}]")
+        Dim d As New JSONConnection With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftAccess, DataServer.enumConnectionLevel.Connection), .Filename = File}
+        Assert.Equal(DialogResult.OK, DialogTests.ClickOK(d, d.OK_Button))
+        Dim t As New JSONTable With {.DataConnection = d.DataConnection}
+        Assert.Equal({"item"}, t.ListBoxTables.Items.Cast(Of String).ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' A new query whose editor was cancelled was never given a type; saving the list leaves it
+    ''' out and keeps the connections after it.
+    ''' </summary>
+    <Fact>
+    Public Sub SavingTheListLeavesOutAQueryWhoseEditorWasCancelled()
+        Dim Cancelled As New DataServer.DataConnection(_Pres, 1, "", DataServer.enumConnectionLevel.Query, -1)
+        Dim PresProps As New Presentation(_Pres, DPFW.DataServer)
+        PresProps.DataConnections = New List(Of DataServer.DataConnection) From {Cancelled, NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Connection)}
+        Assert.Equal({7.0}, PresProps.DataConnections.Select(Function(c) c.ID).ToArray())
+    End Sub
+
     <Fact>
     Public Sub TheSQLServerDialogAsksForAUserNameOnlyWithoutWindowsAuthentication()
         Dim d As New DatabaseSQLServer With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftSQLServer, DataServer.enumConnectionLevel.Connection), .Server = "127.0.0.1"}
@@ -100,6 +145,8 @@ Public Class ConnectionDialogTests
     Public Sub AnOutlookConnectionWithoutAFolderIsRefused()
         Dim d As New MicrosoftOutlook With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftOutlook, DataServer.enumConnectionLevel.Connection)}
         Assert.Equal(DialogResult.Cancel, DialogTests.ClickOK(d, d.OK_Button))
+        ' A query, as the list makes it, is what the connection reads data for.
+        Assert.Equal(DataServer.enumConnectionLevel.Query, d.DataConnection.Level)
     End Sub
 
     <Fact>

@@ -237,6 +237,9 @@ Namespace DataServer
             Dim TagName As String
             Dim TagValue As String = ""
 
+            ' A connection never given a type (a new query whose editor was cancelled) has no
+            ' settings to write and is left out, as GetData and Refresh skip it.
+            If _Type = enumConnectionTypes.Excel And _Excel Is Nothing Then Exit Sub
             ' The tag name is the fixed prefix followed by _ID, so each connection ID owns exactly
             ' one tag. Changing ID before calling WriteTag stores the connection under a different
             ' tag name.
@@ -385,9 +388,10 @@ Namespace DataServer
         End Sub
 
         ''' <summary>
-        ''' Returns the provider's current table only for connections at Query level. A non-Query
-        ''' level, an Excel connection without a provider, or an unknown type all end the function
-        ''' without assignment, so the result is Nothing.
+        ''' Returns the provider's current table for connections at Query level, and for text files,
+        ''' RSS feeds and Twitter feeds at either level (the connection list keeps those as single
+        ''' connections). Any other level, an Excel connection without a provider, or an unknown type
+        ''' all end the function without assignment, so the result is Nothing.
         ''' </summary>
         Public Function GetData() As System.Data.DataTable
             Try
@@ -425,21 +429,15 @@ Namespace DataServer
                             GetData = _OLEDB.GetData
                         End If
                     Case enumConnectionTypes.TextFile
-                        If _Level = enumConnectionLevel.Query Then
-                            GetData = _TextFile.GetData
-                        End If
+                        GetData = _TextFile.GetData
                     Case enumConnectionTypes.XMLFile
                         If _Level = enumConnectionLevel.Query Then
                             GetData = _XMLFile.GetData
                         End If
                     Case enumConnectionTypes.RSSFeed
-                        If _Level = enumConnectionLevel.Query Then
-                            GetData = _RSSFeed.GetData
-                        End If
+                        GetData = _RSSFeed.GetData
                     Case enumConnectionTypes.Twitter
-                        If _Level = enumConnectionLevel.Query Then
-                            GetData = _Twitter.GetData
-                        End If
+                        GetData = _Twitter.GetData
                     Case enumConnectionTypes.JSONFile
                         If _Level = enumConnectionLevel.Query Then
                             GetData = _JSONFile.GetData
@@ -593,8 +591,9 @@ Namespace DataServer
 
         ''' <summary>
         ''' Asks the active provider to reload its data, passing Forced through unchanged. Only
-        ''' Query level connections are refreshed. Data produced here reaches linked shapes through
-        ''' the provider's NewData event, not through a return value.
+        ''' Query level connections are refreshed, and text files, RSS and Twitter feeds at either
+        ''' level, as GetData. Data produced here reaches linked shapes through the provider's NewData
+        ''' event, not through a return value.
         ''' </summary>
         Public Sub Refresh(ByVal Forced As Boolean)
             Dim Message As String
@@ -646,21 +645,15 @@ Namespace DataServer
                             _OLEDB.Refresh(Forced)
                         End If
                     Case enumConnectionTypes.TextFile
-                        If _Level = enumConnectionLevel.Query Then
-                            _TextFile.Refresh(Forced)
-                        End If
+                        _TextFile.Refresh(Forced)
                     Case enumConnectionTypes.XMLFile
                         If _Level = enumConnectionLevel.Query Then
                             _XMLFile.Refresh(Forced)
                         End If
                     Case enumConnectionTypes.RSSFeed
-                        If _Level = enumConnectionLevel.Query Then
-                            _RSSFeed.Refresh(Forced)
-                        End If
+                        _RSSFeed.Refresh(Forced)
                     Case enumConnectionTypes.Twitter
-                        If _Level = enumConnectionLevel.Query Then
-                            _Twitter.Refresh(Forced)
-                        End If
+                        _Twitter.Refresh(Forced)
                     Case enumConnectionTypes.JSONFile
                         If _Level = enumConnectionLevel.Query Then
                             _JSONFile.Refresh(Forced)
