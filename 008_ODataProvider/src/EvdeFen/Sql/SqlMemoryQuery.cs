@@ -156,7 +156,8 @@ namespace EvdeFen.Sql
             ColumnInfo[] infos = new ColumnInfo[names.Count];
             for (int k = 0; k < infos.Length; k++)
             {
-                infos[k] = indexes[k] >= 0 ? Describe(k + 1, from.columns[indexes[k]], names[k]) : new ColumnInfo(k + 1, new ColumnInfo(names[k], names[k], TypeOf(results, k), 2000));
+                ColumnInfo c = indexes[k] >= 0 ? from.columns[indexes[k]] : null;
+                infos[k] = c != null ? new ColumnInfo(k + 1, c.GetTableName(), c.GetTableAlias(), c.GetColumnName(), names[k], c) : new ColumnInfo(k + 1, new ColumnInfo(names[k], names[k], TypeOf(results, k), 2000));
             }
             List<object[]> rows = new List<object[]>();
             foreach (int i in order)
@@ -298,14 +299,6 @@ namespace EvdeFen.Sql
                     return values[k].GetOriginalValue() is string ? SqlValue.ToDataType(values[k].GetValueType()) : values[k].GetDataType();
             }
             return ColumnInfo.DATA_TYPE_VARCHAR;
-        }
-
-        /// <summary>A source column at its new position under the select list's name.</summary>
-        private static ColumnInfo Describe(int ordinal, ColumnInfo c, string alias)
-        {
-            return new ColumnInfo(ordinal, c.GetId(), c.GetCatalogName(), c.GetSchemaName(), c.GetTableName(), c.GetTableAlias(), c.GetColumnName(), alias, c.GetDataType(), c.GetColumnSize(),
-                c.GetPrecision(), c.GetScale(), c.GetDataTypeName(), c.GetIsDbGenerated(), c.GetIsOwnedByDB(), c.GetIsHidden(), c.GetIsNullable(), c.GetIsReadonly(), c.GetIsKey(),
-                c.GetIsAutoIncrement(), c.GetDescription(), c.GetReference(), c.GetExtraInfo());
         }
 
         /// <summary>Rows with their columns and the table each column comes from.</summary>
