@@ -286,8 +286,7 @@ namespace Twitter.Connector
 
         public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
-            SqlQueryStatement select = sqlQuery.GetQuery() == null ? null : sqlQuery.GetQuery().GetSelect();
-            if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select))
+            if (SqlMemoryQuery.IsEnhanced(sqlQuery))
                 return new SqlMemoryQuery(next, true, false).ExecuteQuery(sqlQuery, parameters, behavior);
             return base.ExecuteQuery(sqlQuery, parameters, behavior);
         }

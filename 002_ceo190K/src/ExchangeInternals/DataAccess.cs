@@ -232,8 +232,7 @@ namespace ceo190K {
 		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
-			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
-			if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select)) {
+			if (SqlMemoryQuery.IsEnhanced(query)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
 			return base.ExecuteQuery(query, parameters, behavior);

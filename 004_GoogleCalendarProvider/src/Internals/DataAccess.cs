@@ -320,8 +320,7 @@ namespace GoogleCalendarProvider {
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			((NativeConnection2)connection).RC(MessageFormatter2.D("Executing query: [{0}].", query.GetQuery().GetOriginal()), 2);
-			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
-			if (select is SqlSelectStatement && select.GetTableName() != null && SqlMemoryQuery.IsEnhanced(select))
+			if (SqlMemoryQuery.IsEnhanced(query))
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			return base.ExecuteQuery(query, parameters, behavior);
 		}

@@ -45,6 +45,13 @@ namespace EvdeFen.Sql
             return false;
         }
 
+        /// <summary>True when a query is a SELECT of a table that IsEnhanced holds for.</summary>
+        public static bool IsEnhanced(SQLQuery query)
+        {
+            SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
+            return select is SqlSelectStatement && select.GetTableName() != null && IsEnhanced(select);
+        }
+
         public IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
