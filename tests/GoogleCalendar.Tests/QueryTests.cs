@@ -20,6 +20,22 @@ namespace GoogleCalendar.Tests
             "\"attendees\":[{\"email\":\"a@example.com\"},{\"email\":\"b@example.com\"}]}," +
             "{\"id\":\"e2\",\"summary\":\"Holiday\",\"start\":{\"date\":\"2019-01-03\"},\"end\":{\"date\":\"2019-01-04\"}}]}";
 
+        /// <summary>Runs the query on a native connection to the local service (reached as the proxy) and reads its rows as the add-in's data adapter does.</summary>
+        private static DataTable Read(LocalGoogleServer server, string sql)
+        {
+            NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
+            ObjectDictionary settings = new ObjectDictionary();
+            settings["OAuthAccessToken"] = "test-token";
+            settings["ProxyServer"] = "127.0.0.1";
+            settings["ProxyPort"] = server.Port.ToString();
+            settings["SSLServerCert"] = server.Thumbprint;
+            connection.SetProperties(settings);
+            Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, sql);
+            DataTable table = new DataTable();
+            table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+            return table;
+        }
+
         /// <summary>
         /// A query the way the add-in reads a calendar, run on the provider's native connection
         /// and statement (the public command first runs the licence check, which accepts no key
@@ -32,18 +48,7 @@ namespace GoogleCalendar.Tests
                 target == "/calendar/v3/users/me/calendarList" ? CalendarList :
                 target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
             {
-                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
-                ObjectDictionary settings = new ObjectDictionary();
-                settings["OAuthAccessToken"] = "test-token";
-                settings["ProxyServer"] = "127.0.0.1";
-                settings["ProxyPort"] = server.Port.ToString();
-                settings["SSLServerCert"] = server.Thumbprint;
-                connection.SetProperties(settings);
-                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
-                    "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
-
-                DataTable table = new DataTable();
-                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+                DataTable table = Read(server, "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
 
                 string events = server.Requests.Last();
                 Assert.StartsWith("GET /calendar/v3/calendars/work%40example.com/events?", events);
@@ -68,24 +73,10 @@ namespace GoogleCalendar.Tests
                 target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
                 target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null))
             {
-                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
-                ObjectDictionary settings = new ObjectDictionary();
-                settings["OAuthAccessToken"] = "test-token";
-                settings["ProxyServer"] = "127.0.0.1";
-                settings["ProxyPort"] = server.Port.ToString();
-                settings["SSLServerCert"] = server.Thumbprint;
-                connection.SetProperties(settings);
-                System.Func<string, DataTable> select = sql =>
-                {
-                    DataTable table = new DataTable();
-                    table.Load(new GoogleCalendarDataReader(connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, sql).Execute(new QueryParameterCollection()), "Work", 0));
-                    return table;
-                };
-
-                DataTable grouped = select("SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
+                DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
                 Assert.Equal(new[] { "Holiday 1 1", "Planning 2 5" }, grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"] + " " + r["Sequences"]).ToArray());
-                Assert.Equal(new[] { "Planning", "Holiday" }, select("SELECT DISTINCT Summary FROM [Work]").Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
-                DataTable joined = select("SELECT e.Id, c.Summary AS Calendar FROM [Work] e JOIN [Calendars] c ON e.CalendarId = c.Id ORDER BY e.Id");
+                Assert.Equal(new[] { "Planning", "Holiday" }, Read(server, "SELECT DISTINCT Summary FROM [Work]").Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
+                DataTable joined = Read(server, "SELECT e.Id, c.Summary AS Calendar FROM [Work] e JOIN [Calendars] c ON e.CalendarId = c.Id ORDER BY e.Id");
                 Assert.Equal(new[] { "e1 Work", "e2 Work", "e3 Work" }, joined.Rows.Cast<DataRow>().Select(r => r["Id"] + " " + r["Calendar"]).ToArray());
             }
         }
