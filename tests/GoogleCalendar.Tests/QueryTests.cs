@@ -81,6 +81,20 @@ namespace GoogleCalendar.Tests
             }
         }
 
+        /// <summary>In memory, the WHERE's SingleEvents and SearchTerms (pseudo columns: inputs of the request, of no value in the rows) are the request's; the rest of it applies to the rows.</summary>
+        [Fact]
+        public void AQueryInMemoryLeavesThePseudoColumnsOfItsWhereToTheRequest()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
+            {
+                DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events FROM [Work] WHERE SingleEvents = true AND SearchTerms = 'Plan' AND Summary <> 'Holiday' GROUP BY Summary");
+                Assert.EndsWith("/events?singleEvents=true&q=Plan", server.Requests.Last());
+                Assert.Equal("Planning 1", Assert.Single(grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"])));
+            }
+        }
+
         /// <summary>
         /// The RefreshOAuthAccessToken procedure, run as the add-in would through EXEC: its script
         /// sets grant_type REFRESH and calls the OAuth operation, which posts the refresh token with

@@ -21,7 +21,9 @@ namespace EvdeFen.Sql
         private readonly bool _appliesCriteria;
 
         /// <summary>
-        /// source reads the tables; sendsCriteria: a query of one table sends its WHERE along;
+        /// source reads the tables; sendsCriteria: a query of one table sends its WHERE along, and
+        /// its AND-ed conditions on pseudo columns (inputs the source takes, of which the rows hold
+        /// no value) are then the source's;
         /// appliesCriteria: the source then gives only the rows the WHERE holds for (its WHERE may
         /// name input columns the rows lack), so it is not evaluated again here.
         /// </summary>
@@ -59,8 +61,10 @@ namespace EvdeFen.Sql
             Rows from = Read(sqlQuery, select, select.GetTable(), single && _sendsCriteria, parameters, behavior);
             foreach (SqlJoin join in select.GetJoins())
                 from = Join(from, Read(sqlQuery, select, join.GetTable(), false, parameters, behavior), join, parameters);
-            if (select.GetCriteria() != null && !(single && _appliesCriteria))
-                from.values = from.values.FindAll(row => IsTrue(new Binder(from, row, null, parameters).Evaluate(select.GetCriteria())));
+            // A WHERE sent along is evaluated here but for what the source applies (all of it, or its conditions on pseudo columns).
+            SqlExpression criteria = !(single && _sendsCriteria) ? select.GetCriteria() : _appliesCriteria ? null : WithoutPseudoColumns(select.GetCriteria(), from);
+            if (criteria != null)
+                from.values = from.values.FindAll(row => IsTrue(new Binder(from, row, null, parameters).Evaluate(criteria)));
 
             SqlCollection<SqlExpression> groupBy = select.GetGroupBy() ?? new SqlCollection<SqlExpression>();
             List<Binder> scopes = new List<Binder>();
@@ -217,6 +221,21 @@ namespace EvdeFen.Sql
             return rows;
         }
 
+        /// <summary>The WHERE without its AND-ed conditions on a pseudo column; null when none is left.</summary>
+        private static SqlExpression WithoutPseudoColumns(SqlExpression criteria, Rows from)
+        {
+            SqlCondition and = criteria as SqlCondition;
+            if (and != null && and.GetLogicOp() == SqlLogicalOperator.And)
+            {
+                SqlExpression left = WithoutPseudoColumns(and.GetLeft(), from), right = WithoutPseudoColumns(and.GetRight(), from);
+                if (left == and.GetLeft() && right == and.GetRight())
+                    return criteria;
+                return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
+            }
+            SqlCriteria condition = criteria as SqlCriteria;
+            return condition != null && (from.IsPseudo(condition.GetLeft()) || from.IsPseudo(condition.GetRight())) ? null : criteria;
+        }
+
         /// <summary>Each left row with each right row the ON condition holds for; a LEFT join keeps an unmatched left row with NULLs.</summary>
         private static Rows Join(Rows left, Rows right, SqlJoin join, QueryParameterCollection parameters)
         {
@@ -319,6 +338,14 @@ namespace EvdeFen.Sql
             public bool IsOf(int i, string qualifier)
             {
                 return string.Equals(tables[i].GetAlias(), qualifier, StringComparison.OrdinalIgnoreCase) || string.Equals(tables[i].GetName(), qualifier, StringComparison.OrdinalIgnoreCase);
+            }
+
+            /// <summary>True when the expression is a column the source marks as a pseudo column (ispseudocolumn).</summary>
+            public bool IsPseudo(SqlExpression expr)
+            {
+                SqlColumn column = expr as SqlGeneralColumn;
+                int i = column == null || column.GetValueExpr() != null ? -1 : columns.FindIndex(c => string.Equals(c.GetColumnName(), column.GetColumnName(), StringComparison.OrdinalIgnoreCase));
+                return i >= 0 && string.Equals(columns[i].GetExtraInfo("ispseudocolumn"), "true", StringComparison.OrdinalIgnoreCase);
             }
 
             public int IndexOf(string qualifier, string name)
