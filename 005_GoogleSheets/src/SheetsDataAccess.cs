@@ -85,11 +85,11 @@ namespace GoogleSheets {
 			}
 			ColumnInfo[] result;
 			string script = scripts.GetSchema(table + ".RSD");
-			if (script != null && !IsMetadataTable(table, script)) {
-				result = ScriptColumns(table, script, "data");
-			} else if (IsMetadataTable(table, script)) {
-				// The metadata tables the connector has no script for are the next layer's.
+			if (IsMetadataTable(table, script)) {
+				// The metadata tables (but sys_data, whose script runs) are the next layer's.
 				return next.GetColumns(catalog, schema, table);
+			} else if (script != null) {
+				result = ScriptColumns(table, script, "data");
 			} else {
 				JsonWriter input = Input();
 				input.YT("table", table);
