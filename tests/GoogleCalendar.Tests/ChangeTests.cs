@@ -10,7 +10,7 @@ namespace GoogleCalendar.Tests
     /// <summary>INSERT, UPDATE and DELETE on a calendar's events, run on the native connection against the local service.</summary>
     public class ChangeTests
     {
-        private static IResultSet Run(LocalGoogleServer server, string sql)
+        internal static IResultSet Run(LocalGoogleServer server, string sql)
         {
             NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
             ObjectDictionary settings = new ObjectDictionary();

@@ -20,20 +20,19 @@ namespace GoogleCalendar.Tests
             "\"attendees\":[{\"email\":\"a@example.com\"},{\"email\":\"b@example.com\"}]}," +
             "{\"id\":\"e2\",\"summary\":\"Holiday\",\"start\":{\"date\":\"2019-01-03\"},\"end\":{\"date\":\"2019-01-04\"}}]}";
 
-        /// <summary>Runs the query on a native connection to the local service (reached as the proxy) and reads its rows as the add-in's data adapter does.</summary>
+        /// <summary>Runs the query on a native connection to the local service (ChangeTests.Run) and reads its rows as the add-in's data adapter does.</summary>
         private static DataTable Read(LocalGoogleServer server, string sql)
         {
-            NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
-            ObjectDictionary settings = new ObjectDictionary();
-            settings["OAuthAccessToken"] = "test-token";
-            settings["ProxyServer"] = "127.0.0.1";
-            settings["ProxyPort"] = server.Port.ToString();
-            settings["SSLServerCert"] = server.Thumbprint;
-            connection.SetProperties(settings);
-            Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, sql);
             DataTable table = new DataTable();
-            table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+            table.Load(new GoogleCalendarDataReader(ChangeTests.Run(server, sql), "Work", 0));
             return table;
+        }
+
+        private static LocalGoogleServer Server(string events)
+        {
+            return new LocalGoogleServer(target =>
+                target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null);
         }
 
         /// <summary>
@@ -44,9 +43,7 @@ namespace GoogleCalendar.Tests
         [Fact]
         public void SelectFromACalendarBecomesTheEventsRequestAndItsRows()
         {
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
-                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
+            using (LocalGoogleServer server = Server(Events))
             {
                 DataTable table = Read(server, "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
 
@@ -69,9 +66,7 @@ namespace GoogleCalendar.Tests
         {
             string events = Events.Replace("\"summary\":\"Planning\",", "\"summary\":\"Planning\",\"sequence\":2,").Replace("\"summary\":\"Holiday\",", "\"summary\":\"Holiday\",\"sequence\":1,")
                 .Replace("]}", ",{\"id\":\"e3\",\"summary\":\"Planning\",\"sequence\":3,\"start\":{\"dateTime\":\"2019-01-05T09:00:00Z\"},\"end\":{\"dateTime\":\"2019-01-05T10:00:00Z\"}}]}");
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
-                target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null))
+            using (LocalGoogleServer server = Server(events))
             {
                 DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
                 Assert.Equal(new[] { "Holiday 1 1", "Planning 2 5" }, grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"] + " " + r["Sequences"]).ToArray());
@@ -85,9 +80,7 @@ namespace GoogleCalendar.Tests
         [Fact]
         public void AQueryInMemoryLeavesThePseudoColumnsOfItsWhereToTheRequest()
         {
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
-                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
+            using (LocalGoogleServer server = Server(Events))
             {
                 DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events FROM [Work] WHERE SingleEvents = true AND SearchTerms = 'Plan' AND Summary <> 'Holiday' GROUP BY Summary");
                 Assert.EndsWith("/events?singleEvents=true&q=Plan", server.Requests.Last());
