@@ -20,6 +20,21 @@ namespace GoogleCalendar.Tests
             "\"attendees\":[{\"email\":\"a@example.com\"},{\"email\":\"b@example.com\"}]}," +
             "{\"id\":\"e2\",\"summary\":\"Holiday\",\"start\":{\"date\":\"2019-01-03\"},\"end\":{\"date\":\"2019-01-04\"}}]}";
 
+        /// <summary>Runs the query on a native connection to the local service (ChangeTests.Run) and reads its rows as the add-in's data adapter does.</summary>
+        private static DataTable Read(LocalGoogleServer server, string sql)
+        {
+            DataTable table = new DataTable();
+            table.Load(new GoogleCalendarDataReader(ChangeTests.Run(server, sql), "Work", 0));
+            return table;
+        }
+
+        private static LocalGoogleServer Server(string events)
+        {
+            return new LocalGoogleServer(target =>
+                target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
+                target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null);
+        }
+
         /// <summary>
         /// A query the way the add-in reads a calendar, run on the provider's native connection
         /// and statement (the public command first runs the licence check, which accepts no key
@@ -28,22 +43,9 @@ namespace GoogleCalendar.Tests
         [Fact]
         public void SelectFromACalendarBecomesTheEventsRequestAndItsRows()
         {
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target == "/calendar/v3/users/me/calendarList" ? CalendarList :
-                target.StartsWith("/calendar/v3/calendars/work%40example.com/events?") ? Events : null))
+            using (LocalGoogleServer server = Server(Events))
             {
-                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
-                ObjectDictionary settings = new ObjectDictionary();
-                settings["OAuthAccessToken"] = "test-token";
-                settings["ProxyServer"] = "127.0.0.1";
-                settings["ProxyPort"] = server.Port.ToString();
-                settings["SSLServerCert"] = server.Thumbprint;
-                connection.SetProperties(settings);
-                Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
-                    "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
-
-                DataTable table = new DataTable();
-                table.Load(new GoogleCalendarDataReader(statement.Execute(new QueryParameterCollection()), "Work", 0));
+                DataTable table = Read(server, "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
 
                 string events = server.Requests.Last();
                 Assert.StartsWith("GET /calendar/v3/calendars/work%40example.com/events?", events);
@@ -64,29 +66,25 @@ namespace GoogleCalendar.Tests
         {
             string events = Events.Replace("\"summary\":\"Planning\",", "\"summary\":\"Planning\",\"sequence\":2,").Replace("\"summary\":\"Holiday\",", "\"summary\":\"Holiday\",\"sequence\":1,")
                 .Replace("]}", ",{\"id\":\"e3\",\"summary\":\"Planning\",\"sequence\":3,\"start\":{\"dateTime\":\"2019-01-05T09:00:00Z\"},\"end\":{\"dateTime\":\"2019-01-05T10:00:00Z\"}}]}");
-            using (LocalGoogleServer server = new LocalGoogleServer(target =>
-                target.StartsWith("/calendar/v3/users/me/calendarList") ? CalendarList :
-                target.StartsWith("/calendar/v3/calendars/work%40example.com/events") ? events : null))
+            using (LocalGoogleServer server = Server(events))
             {
-                NativeConnectionImpl connection = new NativeConnectionImpl(ProviderSettings.ProviderFrameworkName);
-                ObjectDictionary settings = new ObjectDictionary();
-                settings["OAuthAccessToken"] = "test-token";
-                settings["ProxyServer"] = "127.0.0.1";
-                settings["ProxyPort"] = server.Port.ToString();
-                settings["SSLServerCert"] = server.Thumbprint;
-                connection.SetProperties(settings);
-                System.Func<string, DataTable> select = sql =>
-                {
-                    DataTable table = new DataTable();
-                    table.Load(new GoogleCalendarDataReader(connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text, sql).Execute(new QueryParameterCollection()), "Work", 0));
-                    return table;
-                };
-
-                DataTable grouped = select("SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
+                DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events, SUM(Sequence) AS Sequences FROM [Work] GROUP BY Summary ORDER BY Summary");
                 Assert.Equal(new[] { "Holiday 1 1", "Planning 2 5" }, grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"] + " " + r["Sequences"]).ToArray());
-                Assert.Equal(new[] { "Planning", "Holiday" }, select("SELECT DISTINCT Summary FROM [Work]").Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
-                DataTable joined = select("SELECT e.Id, c.Summary AS Calendar FROM [Work] e JOIN [Calendars] c ON e.CalendarId = c.Id ORDER BY e.Id");
+                Assert.Equal(new[] { "Planning", "Holiday" }, Read(server, "SELECT DISTINCT Summary FROM [Work]").Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
+                DataTable joined = Read(server, "SELECT e.Id, c.Summary AS Calendar FROM [Work] e JOIN [Calendars] c ON e.CalendarId = c.Id ORDER BY e.Id");
                 Assert.Equal(new[] { "e1 Work", "e2 Work", "e3 Work" }, joined.Rows.Cast<DataRow>().Select(r => r["Id"] + " " + r["Calendar"]).ToArray());
+            }
+        }
+
+        /// <summary>In memory, the WHERE's SingleEvents and SearchTerms (pseudo columns: inputs of the request, of no value in the rows) are the request's; the rest of it applies to the rows.</summary>
+        [Fact]
+        public void AQueryInMemoryLeavesThePseudoColumnsOfItsWhereToTheRequest()
+        {
+            using (LocalGoogleServer server = Server(Events))
+            {
+                DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events FROM [Work] WHERE SingleEvents = true AND SearchTerms = 'Plan' AND Summary <> 'Holiday' GROUP BY Summary");
+                Assert.EndsWith("/events?singleEvents=true&q=Plan", server.Requests.Last());
+                Assert.Equal("Planning 1", Assert.Single(grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"])));
             }
         }
 
