@@ -400,6 +400,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				columnName = SecurityHelpers.ig(this.columnNamePattern, buffer) ? null : buffer.ToString();
 			}
+			// As for the tables: a LIKE value is a pattern, an equal one the name itself ('_' and all).
+			this.procedureNamePattern = this.GetCriteriaValue(statement, "ProcedureName", parameters, true);
+			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 			
 			object criteriaValue = statement.GetCriteria() == null ? null : statement.GetCriteria().Evaluate();
 			ParameterCollection<ColumnMeta> rows = null;
@@ -479,10 +482,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 													// replaced for this table.
 													catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
 													schemaName = this.GetCriteriaValue(statement, "SchemaName", parameters);
-													string procedureName = this.GetCriteriaValue(statement, "ProcedureName", parameters);
 													string procedureType = this.GetCriteriaValue(statement, "ProcedureType", parameters);
-													this.procedureNamePattern = procedureName;
-													procedureName = SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 													rows = this.GetProcedures(catalogName, schemaName, procedureName, procedureType);
 												}
 												else
@@ -493,9 +493,6 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 														catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
 														schemaName = this.GetCriteriaValue(statement, "SchemaName", parameters);
 														string parameterName = this.GetCriteriaValue(statement, "ColumnName", parameters);
-														// As for the tables: a LIKE value is a pattern, an equal one the name itself ('_' and all).
-														this.procedureNamePattern = this.GetCriteriaValue(statement, "ProcedureName", parameters, true);
-														string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 														rows = this.GetProcedureParameters(catalogName, schemaName, procedureName, parameterName);
 													}
 													else

@@ -68,9 +68,12 @@ namespace SshTransport
 		public TableSet r(string catalog, string schema, string view) { return new TableSet(Named(GetAccess().GetViews(catalog, schema, view), view)); }
 
 		/// <summary>The tables of the name given (the data access lists every table of the database).</summary>
-		private static TableInfo[] Named(TableInfo[] tables, string name)
+		private static TableInfo[] Named(TableInfo[] tables, string name) { return Named(tables, name, delegate(TableInfo info) { return info.GetTableName(); }); }
+
+		/// <summary>The items of the name given (the data access lists every table or procedure of the database).</summary>
+		private static T[] Named<T>(T[] items, string name, Func<T, string> nameOf)
 		{
-			return name == null ? tables : Array.FindAll(tables, delegate(TableInfo info) { return PathHelpers.E(info.GetTableName(), name); });
+			return name == null ? items : Array.FindAll(items, delegate(T info) { return PathHelpers.E(nameOf(info), name); });
 		}
 
 		/// <summary>The tables and then the views.</summary>
@@ -84,12 +87,13 @@ namespace SshTransport
 		public IndexInfoSet m(string catalog, string schema, string table) { return new IndexInfoSet(GetAccess().GetIndexes(catalog, schema, table)); }
 		public ColumnInfoSet X(string catalog, string schema, string table) { return new ColumnInfoSet(GetAccess().GetColumns(catalog, schema, table)); }
 		public ColumnInfo[] b(string catalog, string schema, string table, ColumnRequestOptions options) { return GetAccess().GetColumns(catalog, schema, table); }
-		public ProcedureSet M(string catalog, string schema, string procedure, bool reserved) { return new ProcedureSet(GetAccess().GetProcedures(catalog, schema, procedure)); }
+		public ProcedureSet M(string catalog, string schema, string procedure, bool reserved) { return new ProcedureSet(Named(GetAccess().GetProcedures(catalog, schema, procedure), procedure, delegate(SpInfo info) { return info.GetProcedureName(); })); }
 
 		public ParameterCollection A(string catalog, string schema, string procedure)
 		{
 			ParameterCollection parameters = new ParameterCollection();
-			parameters.AddRange(GetAccess().GetProcedureParameters(catalog, schema, procedure));
+			// The parameters of the procedures of the name given (none: of every procedure).
+			foreach (SpInfo info in M(catalog, schema, procedure, false)) parameters.AddRange(GetAccess().GetProcedureParameters(catalog, schema, info.GetProcedureName()));
 			return parameters;
 		}
 
