@@ -204,7 +204,7 @@ namespace SharePoint.Tests
                 Assert.False(reader.Read());
             }
         }
-        private static List<string> Rows(SharePointConnection connection, string sql)
+        internal static List<string> Rows(SharePointConnection connection, string sql)
         {
             List<string> rows = new List<string>();
             using (SharePointDataReader reader = Run(connection, sql))
@@ -268,6 +268,19 @@ namespace SharePoint.Tests
                 Assert.Contains("<Method ID=\"0\" Cmd=\"Delete\"><Field Name=\"ID\">3</Field></Method>", WebUtility.HtmlDecode(server.Requests.Last().Body));
                 Assert.Equal(new[] { "1", "2", "4" }, server.Lists["Tasks"].Select(r => r["ID"]).ToArray());
                 Assert.Equal(0, Change(connection, "DELETE FROM [Tasks] WHERE ID = 9"));
+            }
+        }
+
+        [Fact]
+        public void AWhereTheCamlCannotCarryIsEvaluatedOnEachItemAndASubQueryIsRefused()
+        {
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(AddInConnectionString(server)))
+            {
+                Assert.Equal(new[] { "2", "3" }, Rows(connection, "SELECT ID FROM [Tasks] WHERE [% Complete] * 10 > 6"));
+                Assert.Equal(1, Change(connection, "UPDATE [Tasks] SET [% Complete] = 1 WHERE [% Complete] * 10 < 6"));
+                Assert.Equal("The sub-query (SELECT [Title] FROM [Contacts]) is not evaluated in memory.", Assert.Throws<NotSupportedException>(() => Change(connection, "UPDATE [Tasks] SET [% Complete] = 0 WHERE Title IN (SELECT Title FROM [Contacts])")).Message);
+                Assert.Equal(new[] { "1", "0.9", "0.9" }, server.Lists["Tasks"].Select(r => r["PercentComplete"]).ToArray());
             }
         }
 

@@ -82,6 +82,21 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AWhereTheFilterCannotCarryIsEvaluatedOnEachItemAndASubQueryIsRefused()
+        {
+            using (LocalSharePointServer server = PublicClassTests.TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(RestConnectionString(server)))
+            {
+                Assert.Equal(new[] { "2", "3" }, PublicClassTests.Rows(connection, "SELECT Id FROM [Tasks] WHERE PercentComplete * 10 > 6"));
+                Assert.Equal("?", server.Requests.Last().Query);
+                Assert.Equal(new[] { "3" }, PublicClassTests.Rows(connection, "SELECT Id FROM [Tasks] WHERE PercentComplete * 10 > 6 LIMIT 1 OFFSET 1"));
+                Assert.Equal(1, PublicClassTests.Change(connection, "UPDATE [Tasks] SET PercentComplete = 1 WHERE PercentComplete * 10 < 6"));
+                Assert.Equal("The sub-query (SELECT [Title] FROM [Contacts]) is not evaluated in memory.", Assert.Throws<NotSupportedException>(() => PublicClassTests.Change(connection, "UPDATE [Tasks] SET PercentComplete = 0 WHERE Title IN (SELECT Title FROM [Contacts])")).Message);
+                Assert.Equal(new[] { "1", "0.9", "0.9" }, server.Lists["Tasks"].Select(r => r["PercentComplete"]).ToArray());
+            }
+        }
+
+        [Fact]
         public void SysTablesListsTheListsAndAnUnknownListIsAnError()
         {
             using (LocalSharePointServer server = PublicClassTests.TasksServer())

@@ -99,6 +99,7 @@ namespace ODataProvider
 			{
 				throw ErrorFactory2.e("ExecutionException", "Only statements on a table are run here: {0}", parsed == null ? "" : parsed.GetOriginal());
 			}
+			SqlMemoryQuery.RefuseSubQueries(statement.GetCriteria());
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
 			if (parsed.GetExec() != null) return ExecuteProcedure(table, parsed, parameters);
 			if (parsed.GetSelect() != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
@@ -208,7 +209,10 @@ namespace ODataProvider
 			context.SetValue("query", parsed);
 			context.SetValue("parameters", parameters);
 			operation(new BusItemCaller(context));
-			return rows.Items;
+			if (!true.Equals(context.GetValue("filterincomplete"))) return rows.Items;
+			// The filter carried the WHERE only in part: the whole WHERE on each item, then the OFFSET and LIMIT.
+			SqlQueryStatement select = parsed.GetSelect();
+			return SharePointDataAccess.Page(rows.Items.FindAll(row => true.Equals(SharePointDataAccess.Evaluate(select.GetCriteria(), row, parameters))), select);
 		}
 
 		/// <summary>The items an operation pushes, each a row under the names it gives.</summary>

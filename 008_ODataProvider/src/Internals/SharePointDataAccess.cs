@@ -84,6 +84,7 @@ namespace ODataProvider
 			{
 				return ExecuteProcedure(parsed, parameters);
 			}
+			if (parsed != null) SqlMemoryQuery.RefuseSubQueries(parsed.GetStatement().GetCriteria());
 			if (parsed != null && (parsed.GetInsert() != null || parsed.GetUpdate() != null || parsed.GetDelete() != null) && parsed.GetStatement().GetTable() != null)
 			{
 				return new ResultSetOperation(Write(parsed, parameters));
@@ -127,12 +128,18 @@ namespace ODataProvider
 				SqlExpression criteria = select.GetCriteria();
 				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
 			}
+			return new RowsResultSet(Project(select, columns), Page(rows, select).ToArray());
+		}
+
+		/// <summary>The rows from the OFFSET on, as many as the LIMIT takes.</summary>
+		internal static List<BuilderState> Page(List<BuilderState> rows, SqlQueryStatement select)
+		{
 			int offset = Math.Max(select.GetOffset(), 0), limit = select.GetLimit();
 			if (offset > 0 || limit >= 0)
 			{
 				rows = rows.GetRange(Math.Min(offset, rows.Count), limit >= 0 ? Math.Min(limit, Math.Max(rows.Count - offset, 0)) : Math.Max(rows.Count - offset, 0));
 			}
-			return new RowsResultSet(Project(select, columns), rows.ToArray());
+			return rows;
 		}
 
 		/// <summary>
@@ -410,8 +417,8 @@ namespace ODataProvider
 
 		private static readonly ComparisonHelper comparer = new ComparisonHelper();
 
-		/// <summary>The value of a WHERE expression on a row: conditions, comparisons, the row's columns, values and bound parameters.</summary>
-		private static object Evaluate(SqlExpression expression, BuilderState row, QueryParameterCollection parameters)
+		/// <summary>The value of a WHERE expression on a row: conditions, comparisons, arithmetic, the row's columns, values and bound parameters.</summary>
+		internal static object Evaluate(SqlExpression expression, BuilderState row, QueryParameterCollection parameters)
 		{
 			if (expression == null) return null;
 			if (expression is SqlCondition)
@@ -441,8 +448,21 @@ namespace ODataProvider
 				if (parameter == null) throw ErrorFactory2.e("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
 				return parameter.GetOriginalValue();
 			}
+			if (expression is SqlOperationExpression)
+			{
+				SqlOperationExpression operation = (SqlOperationExpression)expression;
+				expression = new SqlOperationExpression(operation.GetOperator(), Bound(Evaluate(operation.GetLeft(), row, parameters)), Bound(Evaluate(operation.GetRight(), row, parameters)));
+			}
 			SqlValue value = expression.Evaluate();
 			return value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null);
+		}
+
+		/// <summary>A value of the row as an operand of the engine's operation: a number when it reads as one, as the comparisons take it.</summary>
+		private static SqlValueExpression Bound(object value)
+		{
+			string text = value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
+			decimal number;
+			return new SqlValueExpression(text == null || decimal.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) ? SqlValueType.NUMBER : SqlValueType.STRING, text);
 		}
 
 		/// <summary>Sets up a client of the site with the connection's settings.</summary>

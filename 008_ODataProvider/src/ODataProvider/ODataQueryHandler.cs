@@ -157,6 +157,12 @@ namespace ODataProvider {
       // A row limit is kept only when top applies, the filter translated fully and the table is
       // not a navigation; otherwise zero means no limit.
       rowLimit = ApplyTop && Options.IsFilterComplete() && !isNavigation && parser.GetSelect().GetLimit() > -1 ? parser.GetSelect().GetLimit() : 0;
+      // The WHERE the filter carries only in part is evaluated on the items by the data access, which takes the OFFSET
+      // and LIMIT there: the items come with all their columns.
+      if ( !Options.IsFilterComplete() ) {
+        IncludeSelect = false;
+        args.SetContextValue( "filterincomplete", true );
+      }
 
       int pageSize = -1;
       string computeClause = Options.BuildQueryString();
@@ -291,7 +297,7 @@ namespace ODataProvider {
         if ( this.SkipCount > -1 && ApplySkip ) {
           RequestData.AI( "skip", "" + this.SkipCount );
         } else {
-          if ( ApplySkip ) {
+          if ( ApplySkip && Options.IsFilterComplete() ) {
             RequestData.AI( "skip", "" + ( parser.GetSelect().GetOffset() > -1 ? "" + parser.GetSelect().GetOffset() : "" ) );
           }
         }

@@ -822,6 +822,8 @@ namespace ODataProvider {
 						else
 							result = TranslationResult.Unsupported;
 					}
+					else
+						result = TranslationResult.Unsupported;
 						
 					// Resolve the right criteria.
 					if(criteria.GetRight() is EvdeFen.Sql.SqlGeneralColumn)
@@ -841,7 +843,7 @@ namespace ODataProvider {
 					{
 						rightOperand = (OperandInfo)ColumnProvider.tt((EvdeFen.Sql.SqlExpressionList) criteria.GetRight(), new OperandInfo());
 					}
-					else if(criteria.GetRight() is EvdeFen.Sql.SqlSubQueryExpression)
+					else if(criteria.GetRight() is EvdeFen.Sql.SqlSubQueryExpression || criteria.GetRight() is EvdeFen.Sql.SqlOperationExpression)
 					{
 						// We don't support this expression type.
 						result = TranslationResult.Unsupported;
