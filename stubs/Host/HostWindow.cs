@@ -52,6 +52,8 @@ namespace Host
             AddCommand("Add slide", () => { PowerPoint.Slide s = Pres.Slides.Add(Pres.Slides.Count + 1); _app.ActiveWindow.View.GotoSlide(s.SlideIndex); });
             AddCommand("Add text box", () => AddShape(Slide.Shapes.AddTextbox(MsoTextOrientation.msoTextOrientationHorizontal, 50, 50, 300, 50), "Text"));
             AddCommand("Add table", () => AddShape(Slide.Shapes.AddTable(3, 3, 50, 150, 400, 120), null));
+            AddCommand("Add chart", () => AddShape(Slide.Shapes.AddChart2(-1, XlChartType.xlColumnClustered, 50, 150, 400, 250), null));
+            AddCommand("Add graph", () => AddShape(Slide.Shapes.AddOLEObject(50, 150, 400, 250, "MSGraph.Chart.8"), null));
             AddCommand("Add rectangle", () => AddShape(Slide.Shapes.AddShape(MsoAutoShapeType.msoShapeRectangle, 100, 100, 100, 60), null));
             _commands.Items.Add(new ToolStripSeparator());
             AddCommand("Slide show", () => Pres.SlideShowSettings.Run());
@@ -208,7 +210,19 @@ namespace Host
             public PowerPoint.Shape Shape;
             public override string ToString()
             {
-                return Shape.Name + " (" + Shape.Type.ToString().Replace("mso", "") + ") " + Shape.TextFrame.TextRange.Text + (Shape.Tags.Count > 0 ? "  [" + Shape.Tags.Count + " tags]" : "");
+                return Shape.Name + " (" + Shape.Type.ToString().Replace("mso", "") + ") " + Shape.TextFrame.TextRange.Text + (Shape.Tags.Count > 0 ? "  [" + Shape.Tags.Count + " tags]" : "")
+                    + (Shape.Chart != null ? "  " + Rows(Shape.Chart.ChartData.Cells) : "")
+                    + (Shape.OLEFormat.Object is Microsoft.Office.Interop.Graph.Chart g ? "  " + Rows(g.Application.DataSheet.Values) : "");
+            }
+
+            /// <summary>A chart's or Graph's data, from its first cell to the last one filled: "a, b / c, d".</summary>
+            private static string Rows(Dictionary<Tuple<int, int>, object> cells)
+            {
+                var filled = cells.Where(kv => Convert.ToString(kv.Value) != "").Select(kv => kv.Key).ToList();
+                if (filled.Count == 0) return "(no data)";
+                int rows = filled.Max(k => k.Item1), columns = filled.Max(k => k.Item2);
+                object v;
+                return string.Join(" / ", Enumerable.Range(1, rows).Select(r => string.Join(", ", Enumerable.Range(1, columns).Select(c => cells.TryGetValue(Tuple.Create(r, c), out v) ? Convert.ToString(v) : ""))));
             }
         }
 

@@ -8,6 +8,9 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text.RegularExpressions;
 
+// The example host shows a chart's and a Graph's cells, as the host program shows its own objects.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Host")]
+
 namespace Microsoft.Office.Interop.PowerPoint
 {
     public class Chart
@@ -26,6 +29,8 @@ namespace Microsoft.Office.Interop.PowerPoint
         private readonly Chart _chart;
         internal ChartData(Chart chart) { _chart = chart; }
         public object Workbook { get; } = new Microsoft.Office.Interop.Excel.Workbook();
+        /// <summary>The cells of the workbook's first sheet, which the chart plots.</summary>
+        internal Dictionary<Tuple<int, int>, object> Cells { get { return ((Microsoft.Office.Interop.Excel.Workbook)Workbook).Worksheets.Items[0].Values; } }
         public bool IsLinked { get { return false; } }
         public void Activate() { }
         public void ActivateChartDataWindow() { }

@@ -20,5 +20,7 @@ namespace Microsoft.Office.Core
 
     public enum MsoAutoShapeType { msoShapeRectangle = 1 }
 
+    public enum XlChartType { xlColumnClustered = 51 }
+
     public enum RibbonControlSize { RibbonControlSizeRegular = 0, RibbonControlSizeLarge = 1 }
 }

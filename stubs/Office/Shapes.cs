@@ -1,4 +1,5 @@
-// Stand-in for the presentation program's object model, part 2: shapes, text, tables, tags.
+// Stand-in for the presentation program's object model, part 2: shapes, text, tables, tags, chart
+// shapes and embedded Graph charts (their data in Charts.cs).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -123,6 +124,23 @@ namespace Microsoft.Office.Interop.PowerPoint
         {
             Shape s = New(MsoShapeType.msoTable, Left, Top, Width, Height);
             s.CreateTable(NumRows, NumColumns);
+            return s;
+        }
+
+        /// <summary>A chart whose chart data workbook starts empty.</summary>
+        public Shape AddChart2(int Style = -1, XlChartType Type = XlChartType.xlColumnClustered, float Left = 0, float Top = 0, float Width = 400, float Height = 250, bool NewLayout = true)
+        {
+            Shape s = New(MsoShapeType.msoChart, Left, Top, Width, Height);
+            s.Chart = new Chart();
+            return s;
+        }
+
+        /// <summary>An embedded object: the chart program's chart (MSGraph.Chart), whose data sheet starts empty.</summary>
+        public Shape AddOLEObject(float Left = 0, float Top = 0, float Width = 400, float Height = 250, string ClassName = "")
+        {
+            if (!ClassName.StartsWith("MSGraph.Chart", StringComparison.OrdinalIgnoreCase)) throw new COMException("The server application for " + ClassName + " is not here.");
+            Shape s = New(MsoShapeType.msoEmbeddedOLEObject, Left, Top, Width, Height);
+            s.OLEFormat.Embed(ClassName);
             return s;
         }
 
@@ -330,6 +348,7 @@ namespace Microsoft.Office.Interop.PowerPoint
     {
         public object Object { get; internal set; }
         public string ProgID { get; internal set; } = "";
+        internal void Embed(string progId) { ProgID = progId; Object = new Graph.Chart(); }
         public void Activate() { }
         public void DoVerb(int Index = 0) { }
     }

@@ -1,5 +1,6 @@
 // Stand-in for the presentation program's object model, part 3: document and slide show windows,
-// the selection, and the file format that Save writes and Open reads (plain XML).
+// the selection, and the file format that Save writes and Open reads (plain XML, with the cells of
+// tables, charts and Graph charts).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -215,7 +216,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         }
     }
 
-    /// <summary>The stand-in's file format: the presentation's slides, shapes, text, tables and tags as XML.</summary>
+    /// <summary>The stand-in's file format: the presentation's slides, shapes, text, tables, chart data and tags as XML.</summary>
     internal static class PresentationFile
     {
         private static string F(float v) { return v.ToString(CultureInfo.InvariantCulture); }
@@ -233,6 +234,20 @@ namespace Microsoft.Office.Interop.PowerPoint
             foreach (XElement e in t.Elements("Tag")) tags.Items.Add(new KeyValuePair<string, string>((string)e.Attribute("Name"), (string)e.Attribute("Value")));
         }
 
+        /// <summary>A sheet's cells, each with its row, column and value type.</summary>
+        private static XElement CellsOf(string name, XAttribute attribute, Dictionary<Tuple<int, int>, object> values)
+        {
+            return new XElement(name, attribute, values.Select(kv => new XElement("Cell", new XAttribute("Row", kv.Key.Item1), new XAttribute("Column", kv.Key.Item2),
+                new XAttribute("Type", Convert.GetTypeCode(kv.Value)), Convert.ToString(kv.Value, CultureInfo.InvariantCulture))));
+        }
+
+        private static void ReadCells(XElement e, Dictionary<Tuple<int, int>, object> values)
+        {
+            foreach (XElement c in e.Elements("Cell"))
+                values[Tuple.Create((int)c.Attribute("Row"), (int)c.Attribute("Column"))] =
+                    Convert.ChangeType((string)c, (TypeCode)Enum.Parse(typeof(TypeCode), (string)c.Attribute("Type")), CultureInfo.InvariantCulture);
+        }
+
         private static XElement ShapeOf(Shape s)
         {
             var e = new XElement("Shape",
@@ -244,6 +259,10 @@ namespace Microsoft.Office.Interop.PowerPoint
             if (s.Table != null)
                 e.Add(new XElement("Table", new XAttribute("Columns", s.Table.Columns.Count),
                     s.Table.Cells.Select(r => new XElement("Row", r.Select(c => new XElement("Cell", c.Shape.TextFrame.TextRange.Text))))));
+            if (s.Chart != null)
+                e.Add(CellsOf("Chart", new XAttribute("SourceData", s.Chart.SourceData), s.Chart.ChartData.Cells));
+            if (s.OLEFormat.Object is Graph.Chart g)
+                e.Add(CellsOf("Graph", new XAttribute("ProgID", s.OLEFormat.ProgID), g.Application.DataSheet.Values));
             return e;
         }
 
@@ -267,6 +286,19 @@ namespace Microsoft.Office.Interop.PowerPoint
                         List<XElement> cells = rows[r].Elements("Cell").ToList();
                         for (int c = 0; c < cells.Count; c++) s.Table.Cells[r][c].Shape.TextFrame.TextRange.Text = (string)cells[c];
                     }
+                }
+                XElement chart = e.Element("Chart");
+                if (chart != null)
+                {
+                    s.Chart = new Chart();
+                    ReadCells(chart, s.Chart.ChartData.Cells);
+                    s.Chart.SetSourceData((string)chart.Attribute("SourceData"));
+                }
+                XElement graph = e.Element("Graph");
+                if (graph != null)
+                {
+                    s.OLEFormat.Embed((string)graph.Attribute("ProgID"));
+                    ReadCells(graph, ((Graph.Chart)s.OLEFormat.Object).Application.DataSheet.Values);
                 }
             }
         }

@@ -116,4 +116,26 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    <Fact>
+    Public Sub RefreshFillsTheChartsWorkbookAndTheGraphsDataSheetWithTheQuerysRows()
+        IO.File.WriteAllText(_File, "<Sales><Row><Region>North</Region><Total>12.5</Total></Row><Row><Region>South</Region><Total>7</Total></Row></Sales>")
+        Dim ChartShape As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddChart2()
+        Dim GraphShape As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddOLEObject(ClassName:="MSGraph.Chart.8")
+        Dim Chart As New Design.Chart(_Pres, ChartShape, "")
+        Chart.DataConnectionID = 2
+        Chart.StartFillingRowsAt = 2
+        Dim Graph As New Design.Graph(_Pres, GraphShape, "")
+        Graph.DataConnectionID = 2
+        Graph.CopyColumnNameInFirstRow = True
+        Graph.StartFillingRowsAt = 2
+        DPFW.DataServer.AddServer(New Presentation(_Pres, DPFW.DataServer))
+        Assert.True(Answer(Of OpenConnections)(Globals.Ribbons.Ribbon1.ButtonConnectionsRefreshData, Sub(d) d.OK_Button.PerformClick()))
+        Dim Sheet As Object = ChartShape.Chart.ChartData.Workbook.Worksheets(1)
+        Dim DataSheet As Microsoft.Office.Interop.Graph.DataSheet = CType(GraphShape.OLEFormat.Object, Microsoft.Office.Interop.Graph.Chart).Application.DataSheet
+        Assert.Equal({"Total", "North", "12.5", "South", "7"}, {Sheet.Cells(1, 2).Value, Sheet.Cells(2, 1).Value, CStr(Sheet.Cells(2, 2).Value), Sheet.Cells(3, 1).Value, CStr(Sheet.Cells(3, 2).Value)})
+        Assert.Equal("Sheet1!$A$1:$B$3", ChartShape.Chart.SourceData)
+        Assert.Equal({"Region", "Total", "North", "12.5", "South", "7"}, {DataSheet.Cells(1, 1).Value, DataSheet.Cells(1, 2).Value, DataSheet.Cells(2, 1).Value, CStr(DataSheet.Cells(2, 2).Value), DataSheet.Cells(3, 1).Value, CStr(DataSheet.Cells(3, 2).Value)})
+        _Pres.Close()
+    End Sub
+
 End Class
