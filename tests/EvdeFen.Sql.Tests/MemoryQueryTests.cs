@@ -93,5 +93,16 @@ namespace EvdeFen.Sql.Tests
             Assert.Equal(new[] { new object[] { "Kitchen" }, new object[] { "Misc" }, new object[] { "Office" } }, Run("SELECT DISTINCT Kind FROM Items ORDER BY 1"));
             Assert.Equal(new[] { new object[] { 1, "Office" }, new object[] { 3, "Misc" }, new object[] { 2, "Kitchen" } }, Run("SELECT DISTINCT Owner, Kind FROM Items WHERE Owner IS NOT NULL ORDER BY Kind DESC"));
         }
+
+        /// <summary>A sub-query in the WHERE is refused, as it is not evaluated here, before its WHERE is sent along to a table.</summary>
+        [Fact]
+        public void ASubQueryInTheWhereIsRefusedBeforeATableIsRead()
+        {
+            Tables tables = new Tables();
+            string[] names;
+            System.NotSupportedException refused = Assert.Throws<System.NotSupportedException>(() => Run("SELECT Name FROM Items WHERE Kind = 'Office' AND Owner IN (SELECT Id FROM Owners WHERE Name = 'Ann')", tables, out names));
+            Assert.Equal("The sub-query (SELECT [Id] FROM [Owners] WHERE [Name] = 'Ann') is not evaluated in memory.", refused.Message);
+            Assert.Empty(tables.Queries);
+        }
     }
 }

@@ -54,9 +54,17 @@ namespace EvdeFen.Sql
             return select is SqlSelectStatement && select.GetTableName() != null && IsEnhanced(select);
         }
 
+        /// <summary>Refuses a condition that holds a sub-query (IN (SELECT ...), EXISTS (SELECT ...) or a (SELECT ...) value), which is not evaluated in memory.</summary>
+        public static void RefuseSubQueries(SqlExpression criteria)
+        {
+            if (criteria != null)
+                SubQueryFinder.Refuse(criteria);
+        }
+
         public IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
         {
             SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
+            RefuseSubQueries(select.GetCriteria());
             bool single = !select.IsJoinQuery();
             Rows from = Read(sqlQuery, select, select.GetTable(), single && _sendsCriteria, parameters, behavior);
             foreach (SqlJoin join in select.GetJoins())
@@ -487,6 +495,24 @@ namespace EvdeFen.Sql
                     _found = true;
                     return expr;
                 }
+                return base.Visit(expr);
+            }
+        }
+
+        /// <summary>Refuses the first sub-query of a condition.</summary>
+        private sealed class SubQueryFinder : SqlModifier
+        {
+            public static void Refuse(SqlExpression criteria)
+            {
+                new SubQueryFinder().Visit(criteria);
+            }
+
+            protected override SqlExpression Visit(SqlExpression expr)
+            {
+                SqlQueryStatement query = expr is SqlConditionInSelect ? ((SqlConditionInSelect)expr).GetSubQuery() : expr is SqlConditionExists ? ((SqlConditionExists)expr).GetSubQuery()
+                    : expr is SqlSubQueryExpression ? ((SqlSubQueryExpression)expr).GetQuery() : null;
+                if (query != null)
+                    throw new NotSupportedException("The sub-query (" + query + ") is not evaluated in memory.");
                 return base.Visit(expr);
             }
         }
