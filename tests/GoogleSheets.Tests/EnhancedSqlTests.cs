@@ -64,5 +64,12 @@ namespace GoogleSheets.Tests {
 			Assert.Equal(new[] { "Ann", "Bob", "Dee" }, Column(joined, "Name"));
 			Assert.Equal(new[] { "Italy", "Norway", "Norway" }, Column(joined, "Country"));
 		}
+
+		/// <summary>A sub-query in the WHERE, which the engine does not run, is refused before the WHERE reaches the sheet's request.</summary>
+		[Fact]
+		public void ASubQueryInTheWhereIsRefused() {
+			NotSupportedException refused = Assert.Throws<NotSupportedException>(() => Select("SELECT * FROM [Budget_Sheet1] WHERE City IN (SELECT City FROM [Budget_People] WHERE Country = 'Italy')", null));
+			Assert.Equal("The sub-query (SELECT [City] FROM [Budget_People] WHERE [Country] = 'Italy') is not evaluated in memory.", refused.Message);
+		}
 	}
 }
