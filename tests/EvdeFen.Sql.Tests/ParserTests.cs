@@ -99,6 +99,7 @@ namespace EvdeFen.Sql.Tests
             SqlSelectUnionStatement statement = Assert.IsType<SqlSelectUnionStatement>(union.GetStatement());
             Assert.Equal(UnionType.UNION_ALL, statement.GetUnionType());
             Assert.Equal("t", statement.GetTableName());
+            Assert.Equal("The UNION ALL is not evaluated in memory.", Assert.Throws<System.NotSupportedException>(() => statement.GetCriteria()).Message);
             SqlParser nested = ParseOk("SELECT * FROM (SELECT a FROM t) AS s WHERE a IN (SELECT b FROM u)");
             Assert.True(nested.GetSelect().GetTable().IsNestedQueryTable());
             Assert.IsType<SqlConditionInSelect>(nested.GetSelect().GetCriteria());

@@ -88,6 +88,17 @@ namespace GoogleCalendar.Tests
             }
         }
 
+        /// <summary>A UNION is refused: the left SELECT's calendar whole is no answer to it.</summary>
+        [Fact]
+        public void AUnionIsRefused()
+        {
+            using (LocalGoogleServer server = Server(Events))
+            {
+                System.NotSupportedException refused = Assert.Throws<System.NotSupportedException>(() => Read(server, "SELECT Id FROM [Work] WHERE Summary = 'Planning' UNION SELECT Id FROM [Work] WHERE Summary = 'Holiday'"));
+                Assert.Equal("The UNION is not evaluated in memory.", refused.Message);
+            }
+        }
+
         /// <summary>
         /// The RefreshOAuthAccessToken procedure, run as the add-in would through EXEC: its script
         /// sets grant_type REFRESH and calls the OAuth operation, which posts the refresh token with

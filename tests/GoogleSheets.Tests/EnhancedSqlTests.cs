@@ -71,5 +71,12 @@ namespace GoogleSheets.Tests {
 			NotSupportedException refused = Assert.Throws<NotSupportedException>(() => Select("SELECT * FROM [Budget_Sheet1] WHERE City IN (SELECT City FROM [Budget_People] WHERE Country = 'Italy')", null));
 			Assert.Equal("The sub-query (SELECT [City] FROM [Budget_People] WHERE [Country] = 'Italy') is not evaluated in memory.", refused.Message);
 		}
+
+		/// <summary>A UNION is refused: the left SELECT's sheet whole is no answer to it.</summary>
+		[Fact]
+		public void AUnionIsRefused() {
+			NotSupportedException refused = Assert.Throws<NotSupportedException>(() => Select("SELECT Name FROM [Budget_Sheet1] WHERE City = 'Rome' UNION SELECT Name FROM [Budget_Sheet1] WHERE Age > 50", null));
+			Assert.Equal("The UNION is not evaluated in memory.", refused.Message);
+		}
 	}
 }

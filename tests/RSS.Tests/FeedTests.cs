@@ -201,6 +201,18 @@ namespace RSS.Tests
             }
         }
 
+        /// <summary>A UNION is refused: the feed's table whole (its left SELECT without its WHERE) is no answer to it.</summary>
+        [Fact]
+        public void AUnionIsRefused()
+        {
+            using (LocalFeedServer server = new LocalFeedServer())
+            using (RSSConnection connection = Open("uri=" + server.Url("/news.rss")))
+            {
+                NotSupportedException refused = Assert.Throws<NotSupportedException>(() => new RSSCommand("SELECT title FROM [Local_News_Today] WHERE title = 'First story' UNION ALL SELECT title FROM [Local_News_Today] WHERE title = 'Second story'", connection).ExecuteReader());
+                Assert.Equal("The UNION ALL is not evaluated in memory.", refused.Message);
+            }
+        }
+
         [Fact]
         public void GroupByDistinctAndJoinsOfTheFeedRunInMemory()
         {

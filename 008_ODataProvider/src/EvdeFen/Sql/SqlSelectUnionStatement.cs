@@ -47,6 +47,16 @@ namespace EvdeFen.Sql
             return _left.GetColumns();
         }
 
+        /// <summary>
+        /// A union has no WHERE of its own: a data access that asks for one reads it as one SELECT
+        /// of its left table. A union is not evaluated in memory, so it is refused there (a server
+        /// that runs SQL, as 006's, is sent the text and asks for none).
+        /// </summary>
+        public override SqlConditionNode GetCriteria()
+        {
+            throw new System.NotSupportedException("The " + _unionType.ToString().Replace('_', ' ') + " is not evaluated in memory.");
+        }
+
         public override void Accept(ISqlQueryVisitor visitor)
         {
             visitor.Visit(this);
