@@ -45,12 +45,11 @@ namespace GoogleCalendar.Tests
         {
             using (LocalGoogleServer server = Server(Events))
             {
-                DataTable table = Read(server, "SELECT * FROM [Work] WHERE singleevents=true AND EndDateTime >= '2019-01-01T00:00:00Z'");
+                DataTable table = Read(server, "SELECT * FROM [Work] WHERE singleevents=true");
 
                 string events = server.Requests.Last();
                 Assert.StartsWith("GET /calendar/v3/calendars/work%40example.com/events?", events);
                 Assert.Contains("singleEvents=true", events);
-                Assert.Contains("timeMin=2019-01-01T00", events);
                 Assert.Equal(new[] { "Planning", "Holiday" }, table.Rows.Cast<DataRow>().Select(r => (string)r["Summary"]).ToArray());
                 Assert.Equal(new System.DateTime(2019, 1, 2, 9, 0, 0, System.DateTimeKind.Utc).ToLocalTime(), (System.DateTime)table.Rows[0]["StartDateTime"]);
                 Assert.Equal("a@example.com,b@example.com", table.Rows[0]["AttendeesEmails"]);
@@ -85,6 +84,17 @@ namespace GoogleCalendar.Tests
                 DataTable grouped = Read(server, "SELECT Summary, COUNT(*) AS Events FROM [Work] WHERE SingleEvents = true AND SearchTerms = 'Plan' AND Summary <> 'Holiday' GROUP BY Summary");
                 Assert.EndsWith("/events?singleEvents=true&q=Plan", server.Requests.Last());
                 Assert.Equal("Planning 1", Assert.Single(grouped.Rows.Cast<DataRow>().Select(r => r["Summary"] + " " + r["Events"])));
+            }
+        }
+
+        /// <summary>Under SupportEnhancedSQL the WHERE of a plain SELECT, of which the request takes only its inputs, applies to the rows too.</summary>
+        [Fact]
+        public void APlainSelectAppliesTheRestOfItsWhereToTheRows()
+        {
+            using (LocalGoogleServer server = Server(Events))
+            {
+                DataTable table = Read(server, "SELECT Id, Summary FROM [Work] WHERE Summary = 'Holiday'");
+                Assert.Equal("e2 Holiday", Assert.Single(table.Rows.Cast<DataRow>().Select(r => r["Id"] + " " + r["Summary"])));
             }
         }
 
@@ -182,8 +192,9 @@ namespace GoogleCalendar.Tests
 
         /// <summary>
         /// The conditions the service can apply become request parameters: SearchTerms q, a start
-        /// before a time timeMax (one second earlier for "&lt;"), Updated updatedMin, ORDER BY Updated
-        /// orderBy, LIMIT maxResults.
+        /// before a time timeMax (one second earlier for "&lt;"), an end from a time timeMin, Updated
+        /// updatedMin, ORDER BY Updated orderBy, LIMIT maxResults (without SupportEnhancedSQL, which
+        /// applies a WHERE to the rows too, so it reads them all).
         /// </summary>
         [Fact]
         public void ConditionsOrderAndLimitBecomeTheEventsRequestParameters()
@@ -198,14 +209,15 @@ namespace GoogleCalendar.Tests
                 settings["ProxyServer"] = "127.0.0.1";
                 settings["ProxyPort"] = server.Port.ToString();
                 settings["SSLServerCert"] = server.Thumbprint;
+                settings["SupportEnhancedSQL"] = "false";
                 connection.SetProperties(settings);
                 Statement statement = connection.GetPlatformServices().CreateStatement(connection, (int)CommandType.Text,
-                    "SELECT * FROM [Work] WHERE SearchTerms = 'lunch' AND StartDateTime < '2019-02-01T00:00:00Z' AND Updated >= '2019-01-01T00:00:00Z' ORDER BY Updated LIMIT 5");
+                    "SELECT * FROM [Work] WHERE SearchTerms = 'lunch' AND StartDateTime < '2019-02-01T00:00:00Z' AND EndDateTime >= '2019-01-01T00:00:00Z' AND Updated >= '2019-01-01T00:00:00Z' ORDER BY Updated LIMIT 5");
 
                 statement.Execute(new QueryParameterCollection()).Close();
 
                 Assert.Equal("GET /calendar/v3/calendars/work%40example.com/events?q=lunch&timeMax=2019-01-31T23%3A59%3A59%2B00%3A00" +
-                    "&updatedMin=2019-01-01T00%3A00%3A00%2B00%3A00&maxResults=5&orderBy=updated", server.Requests.Last());
+                    "&timeMin=2019-01-01T00%3A00%3A00%2B00%3A00&updatedMin=2019-01-01T00%3A00%3A00%2B00%3A00&maxResults=5&orderBy=updated", server.Requests.Last());
             }
         }
     }

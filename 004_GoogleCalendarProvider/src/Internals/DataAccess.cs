@@ -59,7 +59,7 @@ namespace GoogleCalendarProvider {
 			throw new KeywordException("ListTables", MessageFormatter2.D("A table could not be found that matches {0}.", name));
 		}
 
-		private static bool IsSystemTable(string name) { return name != null && name.StartsWith("sys_", StringComparison.OrdinalIgnoreCase); }
+		internal static bool IsSystemTable(string name) { return name != null && name.StartsWith("sys_", StringComparison.OrdinalIgnoreCase); }
 
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			if (table == null || IsSystemTable(table)) return base.GetColumns(catalog, schema, table);
@@ -312,15 +312,18 @@ namespace GoogleCalendarProvider {
 	/// <summary>
 	/// The layer of the enhanced-SQL chain (SupportEnhancedSQL): it writes each query the chain
 	/// runs to the connection's log before it runs. A SELECT with a join, GROUP BY, HAVING,
-	/// DISTINCT, an aggregate or a computed or aliased item runs in memory (the engine's
-	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE).
+	/// DISTINCT, an aggregate or a computed or aliased item, or with a WHERE on a calendar (whose
+	/// request takes only its inputs), runs in memory (the engine's SqlMemoryQuery) over each
+	/// table read below as SELECT * (one table with its WHERE).
 	/// </summary>
 	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess, vem {
 		public ProtocolTracingStreamBuilder(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			((NativeConnection2)connection).RC(MessageFormatter2.D("Executing query: [{0}].", query.GetQuery().GetOriginal()), 2);
-			if (SqlMemoryQuery.IsEnhanced(query))
+			SqlQueryStatement select = query.GetQuery().GetSelect();
+			bool where = select is SqlSelectStatement && select.GetCriteria() != null && select.GetTableName() != null && !EncodingProtocol.IsSystemTable(select.GetTableName());
+			if (SqlMemoryQuery.IsEnhanced(query) || where)
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			return base.ExecuteQuery(query, parameters, behavior);
 		}
