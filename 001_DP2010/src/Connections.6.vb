@@ -81,6 +81,7 @@ Partial Public Class Connections
             ' settings.
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         ' The Tag is read again instead of taking the dialog's copy, so after Cancel the check
         ' uses the unchanged connection. CType gives Nothing for an empty Tag, hence the guard. A
         ' Tag of any other type throws, and this method has no Try.
@@ -103,6 +104,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = da.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -117,6 +119,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = dt.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        dt.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -131,6 +134,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = dt.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        dt.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -163,6 +167,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = dt.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        dt.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -177,6 +182,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = da.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -191,6 +197,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = da.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -205,6 +212,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = da.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -222,6 +230,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = da.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        da.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -236,6 +245,7 @@ Partial Public Class Connections
             TreeViewConnections.SelectedNode.Tag = de.DataConnection
             CurrentNodeCopyConnectionInfoToQueryInfo()
         End If
+        de.Dispose()
         Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
         If dataconnection IsNot Nothing Then
             ToolStripMenuItemAddQuery.Enabled = dataconnection.Level1Completed
@@ -258,6 +268,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = dt.DataConnection
                     CurrentNodeCopyConnectionInfoToQueryInfo()
                 End If
+                dt.Dispose()
             End With
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
@@ -280,6 +291,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = dx.DataConnection
                     CurrentNodeCopyConnectionInfoToQueryInfo()
                 End If
+                dx.Dispose()
             End With
             Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
             If dataconnection IsNot Nothing Then
@@ -306,6 +318,7 @@ Partial Public Class Connections
                 TreeViewConnections.SelectedNode.Tag = dt.DataConnection
                 CurrentNodeCopyConnectionInfoToQueryInfo()
             End If
+            dt.Dispose()
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
         Finally
@@ -326,6 +339,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = dt.DataConnection
                     CurrentNodeCopyConnectionInfoToQueryInfo()
                 End If
+                dt.Dispose()
             End With
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
@@ -347,6 +361,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = dt.DataConnection
                     CurrentNodeCopyConnectionInfoToQueryInfo()
                 End If
+                dt.Dispose()
             End With
             Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
             If dataconnection IsNot Nothing Then
@@ -371,6 +386,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = dt.DataConnection
                     CurrentNodeCopyConnectionInfoToQueryInfo()
                 End If
+                dt.Dispose()
             End With
             Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
             If dataconnection IsNot Nothing Then
@@ -416,6 +432,7 @@ Partial Public Class Connections
 
                     End Try
                 End If
+                dt.Dispose()
             End With
             Dim dataconnection As DataConnection = CType(TreeViewConnections.SelectedNode.Tag, DataConnection)
             If dataconnection IsNot Nothing Then
@@ -456,6 +473,7 @@ Partial Public Class Connections
                 TreeViewConnections.SelectedNode.Tag = dn.DataConnection
                 CurrentNodeCopyConnectionInfoToQueryInfo()
             End If
+            dn.Dispose()
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
         Finally
@@ -490,6 +508,7 @@ Partial Public Class Connections
                 TreeViewConnections.SelectedNode.Tag = dn.DataConnection
                 CurrentNodeCopyConnectionInfoToQueryInfo()
             End If
+            dn.Dispose()
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
         Finally
@@ -527,6 +546,7 @@ Partial Public Class Connections
                 TreeViewConnections.SelectedNode.Tag = dn.DataConnection
                 CurrentNodeCopyConnectionInfoToQueryInfo()
             End If
+            dn.Dispose()
             ShowPreviewData(TreeViewConnections.SelectedNode)
         Catch ex As Exception
         Finally

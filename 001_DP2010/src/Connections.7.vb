@@ -58,6 +58,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fDynamicWeather.Dispose()
 
             ' Runs after Cancel too, so the preview always shows the node's current Tag.
             ShowPreviewData(TreeViewConnections.SelectedNode)
@@ -121,6 +122,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fDynamicWeather.Dispose()
 
             ShowPreviewData(TreeViewConnections.SelectedNode)
 
@@ -156,6 +158,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fGoogleCalendar.Dispose()
 
             ShowPreviewData(TreeViewConnections.SelectedNode)
 
@@ -190,6 +193,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fGoogleSheets.Dispose()
 
             ShowPreviewData(TreeViewConnections.SelectedNode)
 
@@ -225,6 +229,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fOPC.Dispose()
 
             ShowPreviewData(TreeViewConnections.SelectedNode)
 
@@ -280,6 +285,7 @@ Partial Public Class Connections
                 CurrentNodeCopyConnectionInfoToQueryInfo()
 
             End If
+            fDynamicNews.Dispose()
 
             ShowPreviewData(TreeViewConnections.SelectedNode)
 

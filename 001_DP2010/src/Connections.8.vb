@@ -305,6 +305,7 @@ Partial Public Class Connections
                             ShowPreviewData(TreeViewConnections.SelectedNode)
                         End If
                 End Select
+                f.Dispose()
 
             End With
         Catch ex As Exception
@@ -335,6 +336,7 @@ Partial Public Class Connections
                         TreeViewConnections.SelectedNode.Tag = f.DataConnection
                         ShowPreviewData(TreeViewConnections.SelectedNode)
                     End If
+                    f.Dispose()
                 Else
                     If _ProductCapabilities_ShowMessageBox = True Then
                         MsgBox("File " & .DataConnection.Excel.Filename & " does not exist.", vbExclamation Or MsgBoxStyle.OkOnly, "DataPoint Standard")
@@ -367,6 +369,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = f.DataConnection
                     ShowPreviewData(TreeViewConnections.SelectedNode)
                 End If
+                f.Dispose()
             End With
         Catch ex As Exception
             LogMessageToFile("Error EditQueryMicrosoftSharePoint: " & ex.Message)
@@ -394,6 +397,7 @@ Partial Public Class Connections
                     TreeViewConnections.SelectedNode.Tag = f.DataConnection
                     ShowPreviewData(TreeViewConnections.SelectedNode)
                 End If
+                f.Dispose()
             End With
         Catch ex As Exception
             LogMessageToFile("Error EditQueryMicrosoftYammer: " & ex.Message)
@@ -419,6 +423,7 @@ Partial Public Class Connections
                 ' Cancel, the node keeps its previous connection.
                 CurrentNodeCopyConnectionInfoToQueryInfo()
             End If
+            f.Dispose()
             ' This runs whether the dialog was accepted or cancelled, so the Add Query item and
             ' the preview always follow the node's current connection. CType of a Nothing tag
             ' gives Nothing, hence the check. A tag of another type throws and is logged below.

@@ -46,6 +46,7 @@ Partial Public Class Connections
                         TreeViewConnections.SelectedNode.Tag = FormXML.DataConnection
                         ShowPreviewData(TreeViewConnections.SelectedNode)
                     End If
+                    FormXML.Dispose()
                 End If
             End With
         Catch
@@ -95,6 +96,7 @@ Partial Public Class Connections
                         TreeViewConnections.SelectedNode.Tag = FormJSON.DataConnection
                         ShowPreviewData(TreeViewConnections.SelectedNode)
                     End If
+                    FormJSON.Dispose()
                 End If
             End With
         Catch
@@ -137,6 +139,7 @@ Partial Public Class Connections
                         TreeViewConnections.SelectedNode.Tag = FormoData.DataConnection
                         ShowPreviewData(TreeViewConnections.SelectedNode)
                     End If
+                    FormoData.Dispose()
                 End If
             End With
         Catch
@@ -475,6 +478,7 @@ Partial Public Class Connections
                 My.Settings.ShowTipConnectionsList = False
                 My.Settings.Save()
             End If
+            FormTip.Dispose()
         End If
     End Sub
 
@@ -557,5 +561,6 @@ Partial Public Class Connections
                 If selected IsNot Nothing Then TreeViewConnections.SelectedNode = selected
             End If
         End If
+        ReplaceConnection.Dispose()
     End Sub
 End Class

@@ -37,6 +37,7 @@ Partial Public Class DataPointFramework
                     PresProps.Variables = f.Variables
                     PresProps.AutoOpenVariables = f.AutoOpenVariables
                 End If
+                f.Dispose()
             End If
             If PresProps.RefreshAfterOpening Then
                 DataServer.AddServer(PresProps)

@@ -27,6 +27,7 @@ Partial Friend Module EventHandler
         Dim Loaded As MethodInfo = Dialog.GetType.GetMethod("Loaded", Type.EmptyTypes)
         If Not Loaded Is Nothing Then Loaded.Invoke(Dialog, Nothing)
         If Dialog.ShowDialog() = DialogResult.OK Then CopyProperties(Dialog, Settings)
+        Dialog.Dispose()
     End Sub
 
     Private Function ActiveSlideIndex() As Integer
@@ -40,6 +41,7 @@ Partial Friend Module EventHandler
         Dim f As New PresentationProperties
         CopyProperties(PresProps, f)
         If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, PresProps)
+        f.Dispose()
     End Sub
 
     Private Sub ShowPresentationInspect(ByRef Done As Boolean)
@@ -48,6 +50,7 @@ Partial Friend Module EventHandler
         Dim f As New PresentationInspect
         f.Inspect(ActivePresentation(), DPFW.DataServer)
         f.ShowDialog()
+        f.Dispose()
     End Sub
 
     ''' <summary>
@@ -70,6 +73,7 @@ Partial Friend Module EventHandler
         If NoPresentation() Then Exit Sub
         Dim f As New SnapshotGenerationSaveAs
         f.ShowDialog()
+        f.Dispose()
     End Sub
 
     Private Sub ShowConnections(ByRef Done As Boolean)
@@ -79,6 +83,7 @@ Partial Friend Module EventHandler
         Dim f As New Connections
         f.DataConnections = PresProps.DataConnections
         If f.ShowDialog() = DialogResult.OK Then PresProps.DataConnections = f.DataConnections : DPFW.DataServer.AddServer(PresProps)
+        f.Dispose()
     End Sub
 
     ''' <summary>
@@ -105,6 +110,7 @@ Partial Friend Module EventHandler
             RemoveHandler DPFW.DataServer.WorkStopsWithSuccess, AddressOf f.WorkStopsWithSuccess
             RemoveHandler DPFW.DataServer.WorkStopsWithError, AddressOf f.WorkStopsWithError
             RemoveHandler DPFW.DataServer.Busy, AddressOf f.Busy
+            f.Dispose()
         End Try
     End Sub
 
@@ -117,6 +123,7 @@ Partial Friend Module EventHandler
         CopyProperties(SlideProps, f)
         f.Loaded()
         If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, SlideProps)
+        f.Dispose()
     End Sub
 
     Private Sub ShowSlideScrolling(ByRef Done As Boolean)
@@ -130,6 +137,7 @@ Partial Friend Module EventHandler
         f.SlideDataConnections = SlideProps.SlideDataConnections
         f.Loaded()
         If f.ShowDialog() = DialogResult.OK Then SlideProps.SlideDataConnections = f.SlideDataConnections
+        f.Dispose()
     End Sub
 
     Private Sub ShowShapesTable(ByRef Done As Boolean)
@@ -217,6 +225,7 @@ Partial Friend Module EventHandler
         Dim f As New ShapeClock
         CopyProperties(Settings, f)
         If f.ShowDialog() = DialogResult.OK Then CopyProperties(f, Settings)
+        f.Dispose()
     End Sub
 
     Private Sub ShowShapesTextbox(ByRef Done As Boolean)

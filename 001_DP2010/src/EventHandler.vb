@@ -317,11 +317,13 @@ Partial Friend Module EventHandler
     Public Sub ButtonDPSettings()
         Dim f As New Settings
         f.ShowDialog()
+        f.Dispose()
     End Sub
 
     Public Sub ButtonMiscAbout()
         Dim f As New About
         f.ShowDialog()
+        f.Dispose()
     End Sub
 
     ''' <summary>

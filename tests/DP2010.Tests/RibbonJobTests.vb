@@ -46,10 +46,14 @@ Public Class RibbonJobTests
     End Function
 
     ''' <summary>
-    ''' Clicks a ribbon button and, once the dialog of type T it opens is up, runs Answer on it and
-    ''' closes it if Answer left it open. Returns whether the dialog came up.
+    ''' Clicks a ribbon button (or runs Open) and, once the dialog of type T it opens is up, runs
+    ''' Answer on it and closes it if Answer left it open. Returns whether the dialog came up.
     ''' </summary>
     Private Shared Function Answer(Of T As Form)(ByVal Button As Microsoft.Office.Tools.Ribbon.RibbonButton, ByVal Answered As Action(Of T)) As Boolean
+        Return Answer(Of T)(AddressOf Button.PerformClick, Answered)
+    End Function
+
+    Private Shared Function Answer(Of T As Form)(ByVal Open As Action, ByVal Answered As Action(Of T)) As Boolean
         Dim Seen As Boolean = False
         Dim Clicker As New Timer With {.Interval = 50}
         AddHandler Clicker.Tick, Sub()
@@ -61,7 +65,7 @@ Public Class RibbonJobTests
                                  End Sub
         Clicker.Start()
         Try
-            Button.PerformClick()
+            Open()
         Finally
             Clicker.Stop()
         End Try
@@ -135,6 +139,24 @@ Public Class RibbonJobTests
         Assert.Equal({"Total", "North", "12.5", "South", "7"}, {Sheet.Cells(1, 2).Value, Sheet.Cells(2, 1).Value, CStr(Sheet.Cells(2, 2).Value), Sheet.Cells(3, 1).Value, CStr(Sheet.Cells(3, 2).Value)})
         Assert.Equal("Sheet1!$A$1:$B$3", ChartShape.Chart.SourceData)
         Assert.Equal({"Region", "Total", "North", "12.5", "South", "7"}, {DataSheet.Cells(1, 1).Value, DataSheet.Cells(1, 2).Value, DataSheet.Cells(2, 1).Value, CStr(DataSheet.Cells(2, 2).Value), DataSheet.Cells(3, 1).Value, CStr(DataSheet.Cells(3, 2).Value)})
+        _Pres.Close()
+    End Sub
+
+    ''' <summary>
+    ''' The list and an editor it opened are disposed once closed: left to the finalizer, a dialog
+    ''' that owned a message box was laid out on its thread, its fonts gone, and the host died.
+    ''' </summary>
+    <Fact>
+    Public Sub TheConnectionListAndACancelledEditorAreDisposedOnceClosed()
+        Dim List As Connections = Nothing, Editor As XMLConnection = Nothing
+        Assert.True(Answer(Of Connections)(Globals.Ribbons.Ribbon1.ButtonConnections,
+                                           Sub(d)
+                                               List = d
+                                               d.TreeViewConnections.SelectedNode = d.TreeViewConnections.Nodes("XML").Nodes(0)
+                                               Answer(Of XMLConnection)(AddressOf d.ButtonEditConnection.PerformClick, Sub(x) Editor = x)
+                                           End Sub))
+        Assert.True(Editor.IsDisposed)
+        Assert.True(List.IsDisposed)
         _Pres.Close()
     End Sub
 
