@@ -147,6 +147,14 @@ namespace MySQL.Tests
                 Assert.Equal("name", reader["ColumnName"]);
                 Assert.False(reader.Read());
             }
+            // A LIKE pattern gives the columns of each table it matches.
+            using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT TableName, ColumnName FROM sys_tablecolumns WHERE TableName LIKE @p", "p", table), null, CommandBehavior.Default))
+            {
+                Assert.True(reader.Read());
+                Assert.Equal(table, reader["TableName"]);
+                Assert.True(reader.Read());
+                Assert.False(reader.Read());
+            }
         }
 
         [Fact]

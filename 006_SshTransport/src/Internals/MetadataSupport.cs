@@ -85,8 +85,16 @@ namespace SshTransport
 		}
 
 		public IndexInfoSet m(string catalog, string schema, string table) { return new IndexInfoSet(GetAccess().GetIndexes(catalog, schema, table)); }
-		public ColumnInfoSet X(string catalog, string schema, string table) { return new ColumnInfoSet(GetAccess().GetColumns(catalog, schema, table)); }
-		public ColumnInfo[] b(string catalog, string schema, string table, ColumnRequestOptions options) { return GetAccess().GetColumns(catalog, schema, table); }
+		public ColumnInfoSet X(string catalog, string schema, string table) { return new ColumnInfoSet(b(catalog, schema, table, null)); }
+
+		public ColumnInfo[] b(string catalog, string schema, string table, ColumnRequestOptions options)
+		{
+			if (table != null) return GetAccess().GetColumns(catalog, schema, table);
+			// The columns of every table and view (the data access reads one table's columns).
+			List<ColumnInfo> columns = new List<ColumnInfo>();
+			foreach (TableInfo info in T(catalog, schema, null, false)) columns.AddRange(GetAccess().GetColumns(catalog, schema, info.GetTableName()));
+			return columns.ToArray();
+		}
 		public ProcedureSet M(string catalog, string schema, string procedure, bool reserved) { return new ProcedureSet(Named(GetAccess().GetProcedures(catalog, schema, procedure), procedure, delegate(SpInfo info) { return info.GetProcedureName(); })); }
 
 		public ParameterCollection A(string catalog, string schema, string procedure)
