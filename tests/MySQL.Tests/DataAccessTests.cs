@@ -192,12 +192,12 @@ namespace MySQL.Tests
         }
 
         [Fact]
-        public void SysProceduresTakesAnEqualNameAsTheNameItself()
+        public void SysProceduresTakeAnEqualNameAsTheNameItselfAndALikeOneAsAPattern()
         {
-            // 'p_d_...' as a LIKE pattern would also match its look-alike 'pXd_...'.
+            // 'p_d_...' as a LIKE pattern also matches its look-alike 'pXd_...'.
             string procedure = "p_" + table, lookAlike = "pX" + table;
-            Run("CREATE PROCEDURE " + procedure + "() SELECT 1");
-            Run("CREATE PROCEDURE " + lookAlike + "() SELECT 1");
+            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT) SET b = a * 2");
+            Run("CREATE PROCEDURE " + lookAlike + "(INOUT c INT) SET c = c + 1");
             try
             {
                 using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ProcedureName FROM sys_procedures WHERE ProcedureName = @p", "p", procedure), null, CommandBehavior.Default))
@@ -206,24 +206,8 @@ namespace MySQL.Tests
                     Assert.Equal(procedure, reader["ProcedureName"]);
                     Assert.False(reader.Read());
                 }
-            }
-            finally
-            {
-                Run("DROP PROCEDURE " + procedure);
-                Run("DROP PROCEDURE " + lookAlike);
-            }
-        }
-
-        [Fact]
-        public void SysProcedureParametersListsTheParametersOfTheProceduresALikePatternMatches()
-        {
-            string procedure = "p_" + table, lookAlike = "pX" + table;
-            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT) SET b = a * 2");
-            Run("CREATE PROCEDURE " + lookAlike + "(INOUT c INT) SET c = c + 1");
-            try
-            {
                 DataTable rows = new DataTable();
-                using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ProcedureName, ColumnName FROM sys_procedureparameters WHERE ProcedureName LIKE @p", "p", "p_" + table), null, CommandBehavior.Default))
+                using (MySQLDataReader reader = new MySQLDataReader(Run("SELECT ProcedureName, ColumnName FROM sys_procedureparameters WHERE ProcedureName LIKE @p", "p", procedure), null, CommandBehavior.Default))
                 {
                     rows.Load(reader);
                 }
