@@ -65,7 +65,7 @@ namespace ODataProvider
 			return string.Compare(Text(left), Text(right), StringComparison.OrdinalIgnoreCase);
 		}
 
-		private static bool TryNumber(object value, out decimal number)
+		internal static bool TryNumber(object value, out decimal number)
 		{
 			if (value is IConvertible && !(value is string) && !(value is bool) && !(value is DateTime))
 			{

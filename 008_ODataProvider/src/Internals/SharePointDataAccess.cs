@@ -462,7 +462,7 @@ namespace ODataProvider
 		{
 			string text = value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
 			decimal number;
-			return new SqlValueExpression(text == null || decimal.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) ? SqlValueType.NUMBER : SqlValueType.STRING, text);
+			return new SqlValueExpression(text == null || ComparisonHelper.TryNumber(value, out number) ? SqlValueType.NUMBER : SqlValueType.STRING, text);
 		}
 
 		/// <summary>Sets up a client of the site with the connection's settings.</summary>
