@@ -97,6 +97,21 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AnOrderByTheServiceCannotTakeIsSortedInMemoryBeforeTheLimit()
+        {
+            using (LocalSharePointServer server = PublicClassTests.TasksServer())
+            using (SharePointConnection connection = new SharePointConnection(RestConnectionString(server)))
+            {
+                Assert.Equal(new[] { "Read 3", "Write 2" }, PublicClassTests.Rows(connection, "SELECT Title, ID FROM [Tasks] WHERE Title <> 'Plan' ORDER BY 0 - ID LIMIT 2"));
+                Assert.DoesNotContain("$top", server.Requests.Last().Query);
+                Assert.Equal(new[] { "Write 2" }, PublicClassTests.Rows(connection, "SELECT Title, ID FROM [Tasks] ORDER BY 0 - ID LIMIT 1 OFFSET 1"));
+                // A column's order still goes to the service.
+                PublicClassTests.Rows(connection, "SELECT Title FROM [Tasks] ORDER BY Title DESC LIMIT 2");
+                Assert.Equal("?$select=Title,Id&$orderby=Title desc&$top=2", server.Requests.Last().Query);
+            }
+        }
+
+        [Fact]
         public void SysTablesListsTheListsAndAnUnknownListIsAnError()
         {
             using (LocalSharePointServer server = PublicClassTests.TasksServer())

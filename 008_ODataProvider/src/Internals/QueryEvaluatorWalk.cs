@@ -27,7 +27,7 @@ namespace ODataProvider
 			this.result = new EvaluationResult(query);
 			SqlQueryStatement statement = (query == null || query.GetQuery() == null) ? null : query.GetQuery().GetSelect();
 			if (statement == null) return this.result;
-			return this.EvaluateStatement(statement);
+			return this.Evaluate(statement);
 		}
 
 		protected internal virtual IQueryEvaluationResult EvaluateStatement(SqlQueryStatement statement)
@@ -97,7 +97,7 @@ namespace ODataProvider
 			if (this.result != null) this.result.SetResultInfo(info);
 		}
 
-		protected internal virtual bool IsOrderSpecSupported(SqlOrderSpec orderSpec) { return true; }
+		protected internal virtual bool IsOrderSpecSupported(SqlOrderSpec orderSpec) { return this.ValidateOrderSpec(orderSpec); }
 
 		protected internal virtual bool RejectGeneralExpression(SqlExpression expression) { return false; }
 
