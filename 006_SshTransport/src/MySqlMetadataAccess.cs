@@ -463,7 +463,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 										{
 											string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
 											bool keyOnly = SecurityHelpers.nU(isKey, false);
-											rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns);
+											rows = new ParameterCollection<ColumnMeta>();
+											// The columns of the views of the name or pattern (none: of every view), not of the tables.
+											foreach (TableInfo view in connection.r(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
 										}
 										else
 										{

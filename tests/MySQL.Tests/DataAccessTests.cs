@@ -155,6 +155,20 @@ namespace MySQL.Tests
                 Assert.True(reader.Read());
                 Assert.False(reader.Read());
             }
+            // Without a name or with a pattern that also matches the table, sys_viewcolumns lists the view's columns only, sys_tablecolumns both.
+            string view = "v_" + table;
+            Run("CREATE VIEW " + view + " AS SELECT name FROM " + table);
+            try
+            {
+                Func<string, string[]> tablesOf = sql => { DataTable rows = new DataTable(); rows.Load(new MySQLDataReader(Run(sql, "p", "%" + table), null, CommandBehavior.Default)); return rows.Rows.Cast<DataRow>().Select(row => (string)row["TableName"]).Where(name => name.EndsWith(table)).ToArray(); };
+                Assert.Equal(new[] { view }, tablesOf("SELECT TableName FROM sys_viewcolumns"));
+                Assert.Equal(new[] { view }, tablesOf("SELECT TableName FROM sys_viewcolumns WHERE TableName LIKE @p"));
+                Assert.Equal(new[] { table, table, view }, tablesOf("SELECT TableName FROM sys_tablecolumns WHERE TableName LIKE @p"));
+            }
+            finally
+            {
+                Run("DROP VIEW " + view);
+            }
         }
 
         [Fact]
