@@ -111,6 +111,7 @@ namespace ODataProvider
 			if (parsed.GetSelect() != null)
 			{
 				ColumnInfo[] columns = GetColumns(null, null, table);
+				SharePointDataAccess.ColumnFinder.Refuse(statement.GetCriteria(), columns);
 				return new RowsResultSet(SharePointDataAccess.Project(parsed.GetSelect(), columns), Run("SYS_DATA.RSD", "GET", input, parsed, parameters).ToArray());
 			}
 			if (parsed.GetInsert() != null)
@@ -120,7 +121,8 @@ namespace ODataProvider
 			// UPDATE and DELETE change the items the WHERE selects, one request an item by its key.
 			SqlQueryStatement select = SqlParser.Parse("SELECT * FROM [" + table + "]").GetSelect();
 			select.SetCriteria(statement.GetCriteria());
-			ColumnInfo[] keys = Array.FindAll(GetColumns(null, null, table), c => c.GetIsKey());
+			ColumnInfo[] all = GetColumns(null, null, table), keys = Array.FindAll(all, c => c.GetIsKey());
+			SharePointDataAccess.ColumnFinder.Refuse(statement.GetCriteria(), all);
 			int changed = 0;
 			foreach (BuilderState row in Run("SYS_DATA.RSD", "GET", input, new SqlParser(select), parameters))
 			{

@@ -121,6 +121,7 @@ namespace ODataProvider
 			{
 				ColumnResolver listColumns = ReadListColumns(table);
 				columns = listColumns.W();
+				ColumnFinder.Refuse(select.GetCriteria(), columns);
 				rows = ListItemRows(table, select, listColumns);
 			}
 			if (select.GetCriteria() != null)
@@ -160,6 +161,7 @@ namespace ODataProvider
 			if (StringHelper.sN(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
 			ColumnInfo[] columns = listColumns.W();
+			ColumnFinder.Refuse(statement.GetCriteria(), columns);
 			if (parsed.GetInsert() != null)
 			{
 				int added = 0;
@@ -455,6 +457,23 @@ namespace ODataProvider
 			}
 			SqlValue value = expression.Evaluate();
 			return value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null);
+		}
+
+		/// <summary>Refuses a column of the WHERE that the list does not have, as the CAML does (CamlQueryBuilder), before any item is read.</summary>
+		internal sealed class ColumnFinder : SqlModifier
+		{
+			private ColumnInfo[] columns;
+
+			public static void Refuse(SqlExpression criteria, ColumnInfo[] columns)
+			{
+				if (criteria != null) new ColumnFinder { columns = columns }.Visit(criteria);
+			}
+
+			protected override SqlColumn Visit(SqlColumn column)
+			{
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				return base.Visit(column);
+			}
 		}
 
 		/// <summary>A value of the row as an operand of the engine's operation: a number when it reads as one, as the comparisons take it.</summary>
