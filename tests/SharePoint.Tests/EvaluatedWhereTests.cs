@@ -9,7 +9,7 @@ namespace SharePoint.Tests
     /// <summary>
     /// The part of a WHERE that the CAML (SOAP) or the $filter (Schema=REST) leaves to the data
     /// access, on a list of plants whose Fern has no Price: a column the list lacks is refused
-    /// before any item is read.
+    /// before any item is read, and a NULL compared is unknown, so that NOT does not take it.
     /// </summary>
     public class EvaluatedWhereTests
     {
@@ -38,6 +38,21 @@ namespace SharePoint.Tests
                 Assert.Equal("The Colour column is not found.", Assert.ThrowsAny<Exception>(() => PublicClassTests.Rows(connection, "SELECT * FROM [Plants] WHERE Colour = 'red'")).Message);
                 Assert.DoesNotContain(server.Requests, r => r.Path.Contains("/Items") || (r.SoapAction ?? "").EndsWith("ListItems"));
                 Assert.Equal(new[] { "3", "4", "1" }, server.Lists["Plants"].Select(r => r["Qty"]));
+            }
+        }
+
+        [Theory]
+        [InlineData("")]
+        [InlineData("Schema=REST;OAuth Access Token=tok;")]
+        public void ANullComparedIsUnknownSoNotDoesNotTakeIt(string schema)
+        {
+            using (LocalSharePointServer server = PlantsServer())
+            using (SharePointConnection connection = new SharePointConnection(schema + "URL=" + server.Url + ";"))
+            {
+                Assert.Equal(new[] { "Rose" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Plants] WHERE NOT (Price * 3 > 20)"));
+                Assert.Equal(new[] { "Rose" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Plants] WHERE NOT (Price * 3 > 20 AND Qty > 0)"));
+                Assert.Equal(new[] { "Rose", "Fern" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Plants] WHERE NOT (Price * 3 > 20) OR Qty * 1 = 4"));
+                Assert.Equal(new[] { "Fern" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Plants] WHERE Price * 1 IS NULL"));
             }
         }
     }

@@ -426,15 +426,18 @@ namespace ODataProvider
 			if (expression is SqlCondition)
 			{
 				SqlCondition condition = (SqlCondition)expression;
-				bool left = true.Equals(Evaluate(condition.GetLeft(), row, parameters));
-				if (condition.GetLogicOp() == SqlLogicalOperator.Or) return left || true.Equals(Evaluate(condition.GetRight(), row, parameters));
-				return left && true.Equals(Evaluate(condition.GetRight(), row, parameters));
+				bool? left = Truth(Evaluate(condition.GetLeft(), row, parameters)), right = Truth(Evaluate(condition.GetRight(), row, parameters));
+				if (condition.GetLogicOp() == SqlLogicalOperator.Or) return left == true || right == true ? true : left == null || right == null ? null : (object)false;
+				return left == false || right == false ? false : left == null || right == null ? null : (object)true;
 			}
-			if (expression is SqlConditionNot) return !true.Equals(Evaluate(((SqlConditionNot)expression).GetCondition(), row, parameters));
+			if (expression is SqlConditionNot) return !Truth(Evaluate(((SqlConditionNot)expression).GetCondition(), row, parameters));
 			if (expression is SqlCriteria)
 			{
 				SqlCriteria criteria = (SqlCriteria)expression;
-				return comparer.Compare(Evaluate(criteria.GetLeft(), row, parameters), Evaluate(criteria.GetRight(), row, parameters), criteria.GetOperator());
+				object left = Evaluate(criteria.GetLeft(), row, parameters), right = Evaluate(criteria.GetRight(), row, parameters);
+				// Three-valued, as the engine's conditions: a NULL compared is unknown (null), which neither the condition nor its NOT takes.
+				if ((left == null || right == null) && criteria.GetOperator() != ComparisonType.IS && criteria.GetOperator() != ComparisonType.IS_NOT) return null;
+				return comparer.Compare(left, right, criteria.GetOperator());
 			}
 			if (expression is SqlColumn) return row.Dk(((SqlColumn)expression).GetColumnName());
 			if (expression is SqlExpressionList)
@@ -457,6 +460,12 @@ namespace ODataProvider
 			}
 			SqlValue value = expression.Evaluate();
 			return value.GetValueType() == SqlValueType.NULL ? null : value.GetValueAsString((string)null);
+		}
+
+		/// <summary>A condition's value as true, false or unknown (null).</summary>
+		private static bool? Truth(object value)
+		{
+			return value == null ? (bool?)null : true.Equals(value);
 		}
 
 		/// <summary>Refuses a column of the WHERE that the list does not have, as the CAML does (CamlQueryBuilder), before any item is read.</summary>
