@@ -46,7 +46,7 @@ namespace Exchange.Tests {
 		}
 
 		/// <summary>Runs a statement the way the command does: through the engine statement on the connection's chain.</summary>
-		internal static IResultSet Execute(string url, string sql) {
+		internal static IResultSet Execute(string url, string sql, QueryParameterCollection parameters = null) {
 			Nb data = new Nb();
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");
@@ -55,7 +55,7 @@ namespace Exchange.Tests {
 			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
 			connection.Open();
 			Statement statement = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql);
-			return statement.ExecuteResultSet(new QueryParameterCollection());
+			return statement.ExecuteResultSet(parameters ?? new QueryParameterCollection());
 		}
 
 		/// <summary>The reader the command returns for a statement (ExchangeCommand.ExecuteReader).</summary>
@@ -87,6 +87,8 @@ namespace Exchange.Tests {
 			}
 		}
 	
+		private const string Deleted = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><m:DeleteItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages><m:DeleteItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:DeleteItemResponseMessage></m:ResponseMessages></m:DeleteItemResponse></s:Body></s:Envelope>";
+
 		[Fact]
 		public void ADeleteOfTwoItemsReportsTwoRows() {
 			string item = "<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>";
@@ -95,10 +97,28 @@ namespace Exchange.Tests {
 				if (request.Contains("<m:FindItem")) return SelectTests.FindItem().Replace(item, item + item.Replace("AAA2", "AAA3"));
 				if (request.Contains("<m:GetItem")) return SelectTests.GetItem();
 				deletes++;
-				return "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><m:DeleteItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages><m:DeleteItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:DeleteItemResponseMessage></m:ResponseMessages></m:DeleteItemResponse></s:Body></s:Envelope>";
+				return Deleted;
 			})) {
 				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Launch'").GetRowsAffected());
 				Assert.Equal(2, deletes);
+			}
+		}
+
+		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused.</summary>
+		[Fact]
+		public void AParameterisedDeleteDeletesTheItemGivenOnly() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return request.Contains("<m:FindItem") ? SelectTests.FindItem().Replace("<t:CalendarItem>", "<t:CalendarItem><t:ItemId Id=\"AAA3\"/></t:CalendarItem><t:CalendarItem>") : request.Contains("<m:GetItem") ? SelectTests.GetItem() : Deleted;
+			})) {
+				ExchangeCommand command = new ExchangeCommand();
+				command.Parameters.Add(new ExchangeParameter("@k", "AAA3"));
+				Assert.Equal(1, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = @k", command.DeriveParameters()).GetRowsAffected());
+				Assert.Contains("<t:ItemId Id=\"AAA3\" ChangeKey=", Assert.Single(requests, r => r.Contains("<m:DeleteItem")));
+				requests.Clear();
+				Assert.Contains("Unable to bind the parameter: @nope.", Assert.ThrowsAny<Exception>(() => Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = @nope", command.DeriveParameters())).Message);
+				Assert.Empty(requests);
 			}
 		}
 

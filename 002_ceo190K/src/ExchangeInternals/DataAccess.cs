@@ -69,6 +69,14 @@ namespace ceo190K {
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
 				return new KN(connection).ExecuteQuery(query, parameters, behavior);
 			}
+			// Each parameter of the statement takes the value of the command's parameter of its name.
+			foreach (SqlValueExpression marker in parser.GetParameterList()) {
+				QueryParameter p = parameters.Get(marker.GetParameterName());
+				if (p == null) {
+					throw new bA("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
+				}
+				marker.UpdateValue(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
+			}
 			IrX values = GraphInput();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
