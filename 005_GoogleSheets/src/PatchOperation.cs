@@ -5,7 +5,7 @@ namespace GoogleSheets {
 	/// Runs an UPDATE from a sub-SELECT's rows or from subclass rows; sends and reports only when
 	/// dbh is non-empty.
 	/// </summary>
-	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter{
+	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter,IRowSource{
 		protected internal StringList2<JsonWriter> updateRows=new StringList2<JsonWriter>();
 		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
 		protected internal ResultInfoReader tableSource;

@@ -136,6 +136,7 @@ namespace GoogleSheets {
 
 		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior) {
 			SqlParser query = sqlQuery.GetQuery();
+			SqlApiHelpers.BindStatementParameters(query, parameters, null);
 			JsonWriter input = Input();
 			if (parameters != null)
 				foreach (QueryParameter p in parameters)

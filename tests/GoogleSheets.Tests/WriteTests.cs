@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using System.Data.CData.GoogleSheets;
 using System.Linq;
 using EvdeFen.Sql;
 using GoogleSheets;
@@ -29,11 +30,13 @@ namespace GoogleSheets.Tests {
 			return null;
 		}
 
-		private static int Run(LocalSheetsServer server, string sql) {
+		private static int Run(LocalSheetsServer server, string sql, params GoogleSheetsParameter[] parameters) {
 			DataConnectionCore connection = DriveTests.Connect(server, "Spreadsheet", Id);
 			Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 			Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);
-			IResultSet result = statement.ExecuteResultSet(new QueryParameterCollection());
+			GoogleSheetsCommand command = new GoogleSheetsCommand();
+			command.Parameters.AddRange(parameters);
+			IResultSet result = statement.ExecuteResultSet(command.Parameters.ToQueryParameters());
 			return result.GetRowsAffected();
 		}
 
@@ -60,6 +63,16 @@ namespace GoogleSheets.Tests {
 				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values:batchUpdate").Replace(" ", "");
 				Assert.Contains("\"range\":\"'Sheet1'!B2\"", body);
 				Assert.Contains("\"values\":[[\"32\"]]", body);
+			}
+		}
+
+		/// <summary>The parameters take their values before the request: the cell of the row given is written, and the UPDATE answers the row it wrote.</summary>
+		[Fact]
+		public void ParameterisedUpdateWritesTheRowGivenAndCountsIt() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Assert.Equal(1, Run(server, "UPDATE [Budget_Sheet1] SET Age = @x WHERE Id = @k", new GoogleSheetsParameter("@x", "26"), new GoogleSheetsParameter("@k", 3)));
+				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values:batchUpdate").Replace(" ", "");
+				Assert.Contains("\"data\":[{\"range\":\"'Sheet1'!B3\",\"majorDimension\":\"ROWS\",\"values\":[[\"26\"]]}]", body);
 			}
 		}
 
