@@ -439,6 +439,8 @@ namespace ODataProvider
 				if ((left == null || right == null) && criteria.GetOperator() != ComparisonType.IS && criteria.GetOperator() != ComparisonType.IS_NOT) return null;
 				return comparer.Compare(left, right, criteria.GetOperator());
 			}
+			// A function (a SqlColumn too) is no column of the row: refused as the engine refuses an expression it does not evaluate in memory.
+			if (expression is SqlColumn && !(expression is SqlGeneralColumn)) throw new NotSupportedException("The expression " + expression + " is not evaluated in memory.");
 			if (expression is SqlColumn) return row.Dk(((SqlColumn)expression).GetColumnName());
 			if (expression is SqlExpressionList)
 			{
