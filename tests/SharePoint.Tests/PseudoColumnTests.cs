@@ -7,7 +7,9 @@ using Xunit;
 namespace SharePoint.Tests
 {
     /// <summary>
-    /// A SOAP list of bins (Bay A holds Nut and Bolt): a function the data access would evaluate is refused.
+    /// A SOAP list of bins (Bay A holds Nut and Bolt): with PseudoColumns=*=* the list has the
+    /// inputs of GetListItems (CAMLQuery, QueryOptions, ViewId), which the request carries while
+    /// the rest of the WHERE applies to the items; a function the data access would evaluate is refused.
     /// </summary>
     public class PseudoColumnTests
     {
@@ -19,6 +21,28 @@ namespace SharePoint.Tests
             server.Fields["Bins"] = new[] { "ID Counter", "Title Text", "Bay Text", "Qty Integer" }
                 .Select(f => new Dictionary<string, string> { { "Name", f.Split(' ')[0] }, { "DisplayName", f.Split(' ')[0] }, { "Type", f.Split(' ')[1] } }).ToList();
             return server;
+        }
+
+        [Fact]
+        public void ThePseudoColumnsAreListedAndSentInGetListItems()
+        {
+            const string bayB = "<Query><Where><Eq><FieldRef Name=\"Bay\"/><Value Type=\"Text\">B</Value></Eq></Where></Query>";
+            using (LocalSharePointServer server = BinsServer())
+            using (SharePointConnection plain = new SharePointConnection("URL=" + server.Url + ";"))
+            using (SharePointConnection connection = new SharePointConnection("PseudoColumns=*=*;URL=" + server.Url + ";"))
+            {
+                Assert.Equal("The CAMLQuery column is not found.", Assert.ThrowsAny<Exception>(() => PublicClassTests.Rows(plain, "SELECT Title FROM [Bins] WHERE CAMLQuery = ''")).Message);
+                Assert.Equal(new[] { "CAMLQuery", "QueryOptions", "ViewId" }, PublicClassTests.Rows(connection, "SELECT ColumnName FROM sys_tablecolumns WHERE TableName = 'Bins'").Skip(4));
+                Assert.Equal(new[] { "Pin" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Bins] WHERE CAMLQuery = '" + bayB + "' AND Qty > 2"));
+                Assert.Contains("<query>" + bayB + "</query>", server.Requests.Last().Body);
+                Assert.Equal(new[] { "Nut", "Bolt" }, PublicClassTests.Rows(connection, "SELECT Title FROM [Bins] WHERE QueryOptions = '<QueryOptions><ViewAttributes Scope=\"Recursive\"/></QueryOptions>' AND ViewId = '{V1}' AND Bay = 'A'"));
+                string body = server.Requests.Last().Body;
+                Assert.Contains("<viewName>{V1}</viewName>", body);
+                Assert.Contains("<queryOptions><QueryOptions><ViewAttributes Scope=\"Recursive\"/></QueryOptions></queryOptions>", body);
+                Assert.Contains("<query><Query><Where><Eq><FieldRef Name='Bay'/><Value Type='text'>A</Value></Eq></Where></Query></query>", body);
+                Assert.Equal(1, PublicClassTests.Change(connection, "UPDATE [Bins] SET Qty = 0 WHERE CAMLQuery = '" + bayB + "' AND Qty > 2"));
+                Assert.Equal(new[] { "5", "1", "0", "2" }, server.Lists["Bins"].Select(r => r["Qty"]));
+            }
         }
 
         [Fact]

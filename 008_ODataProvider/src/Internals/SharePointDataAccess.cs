@@ -122,12 +122,12 @@ namespace ODataProvider
 				ColumnResolver listColumns = ReadListColumns(table);
 				columns = listColumns.W();
 				ColumnFinder.Refuse(select.GetCriteria(), columns);
-				rows = ListItemRows(table, select, listColumns);
+				rows = ListItemRows(table, select, listColumns, parameters);
 			}
 			if (select.GetCriteria() != null)
 			{
-				SqlExpression criteria = select.GetCriteria();
-				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
+				SqlExpression criteria = WithoutPseudoColumns(select.GetCriteria(), columns);
+				rows = rows.FindAll(row => criteria == null || true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			return new RowsResultSet(Project(select, columns), Page(rows, select).ToArray());
 		}
@@ -180,11 +180,11 @@ namespace ODataProvider
 			}
 			SqlQueryStatement select = SqlParser.Parse("SELECT * FROM [" + table + "]").GetSelect();
 			select.SetCriteria(statement.GetCriteria());
-			List<BuilderState> rows = ListItemRows(table, select, listColumns);
+			List<BuilderState> rows = ListItemRows(table, select, listColumns, parameters);
 			if (statement.GetCriteria() != null)
 			{
-				SqlExpression criteria = statement.GetCriteria();
-				rows = rows.FindAll(row => true.Equals(Evaluate(criteria, row, parameters)));
+				SqlExpression criteria = WithoutPseudoColumns(statement.GetCriteria(), columns);
+				rows = rows.FindAll(row => criteria == null || true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			ColumnInfo key = Array.Find(columns, c => c.GetIsKey());
 			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
@@ -470,6 +470,19 @@ namespace ODataProvider
 			return value == null ? (bool?)null : true.Equals(value);
 		}
 
+		/// <summary>The WHERE without its AND-ed comparisons on a pseudo column, an input of the request (as the engine's SqlMemoryQuery leaves them to the source); null when none is left.</summary>
+		private static SqlExpression WithoutPseudoColumns(SqlExpression criteria, ColumnInfo[] columns)
+		{
+			SqlCondition and = criteria as SqlCondition;
+			if (and != null && and.GetLogicOp() == SqlLogicalOperator.And)
+			{
+				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
+				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
+			}
+			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false));
+			return criteria is SqlCriteria && (pseudo(((SqlCriteria)criteria).GetLeft()) || pseudo(((SqlCriteria)criteria).GetRight())) ? null : criteria;
+		}
+
 		/// <summary>Refuses a column of the WHERE that the list does not have, as the CAML does (CamlQueryBuilder), before any item is read.</summary>
 		internal sealed class ColumnFinder : SqlModifier
 		{
@@ -673,6 +686,18 @@ namespace ODataProvider
 				columns.Y(new ColumnInfo(columns.e(), name, connection.GetCatalogName(), connection.GetSchemaName(), listName, name, dataType, dataType == ColumnInfo.DATA_TYPE_VARCHAR ? 2000 : 0, 0, 0, type,
 					false, false, false, !isKey && field[3] != "True", isKey, isKey, isKey, "", "", extra));
 			}
+			// With PseudoColumns=*=* the list also has the inputs of GetListItems that the SOAP catalog's SYS_TABLECOLUMNS.RSD adds (CAMLQuery, QueryOptions, ViewId).
+			if (StringHelper.sN(connection.GetConnectionProperty("PseudoColumns"), "*=*"))
+			{
+				foreach (Match pseudo in Regex.Matches(SharePointCatalog.ForCatalog("SOAP").GetScript("SYS_TABLECOLUMNS.RSD"), "\"column.ColumnName\" value=\"(\\w+)\".*?\"column.Description\" value=\"([^\"]*)\""))
+				{
+					SharePointProvider.RequestParameters extra = new SharePointProvider.RequestParameters();
+					extra.Add("internalcolumnname", pseudo.Groups[1].Value);
+					extra.Add("IsPseudoColumn", "true");
+					columns.Y(new ColumnInfo(columns.e(), pseudo.Groups[1].Value, connection.GetCatalogName(), connection.GetSchemaName(), listName, pseudo.Groups[1].Value, ColumnInfo.DATA_TYPE_VARCHAR, 2000, 0, 0, "string",
+						false, false, false, true, false, false, false, pseudo.Groups[2].Value, "", extra));
+				}
+			}
 			return columns;
 		}
 
@@ -689,7 +714,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The items of a list (GetListItems with the CAML of the WHERE and ORDER BY), each column's value from its ows_ field.</summary>
-		private List<BuilderState> ListItemRows(string listName, SqlQueryStatement select, ColumnResolver columns)
+		private List<BuilderState> ListItemRows(string listName, SqlQueryStatement select, ColumnResolver columns, QueryParameterCollection parameters)
 		{
 			string version = (connection.GetConnectionProperty("SharePointEdition") ?? "").Replace(" ", "").ToLowerInvariant() == "sharepointonline" ? "sharepointonline" : "sharepoint2013";
 			string caml = new CamlQueryBuilder().BuildViewQuery("CAMLQuery", select, columns, version, false, true);
@@ -697,6 +722,15 @@ namespace ODataProvider
 			ListItemsClient client = Configure(new ListItemsClient(reader, new object()));
 			client.SetListName(listName);
 			client.SetQuery(caml);
+			// A pseudo column the WHERE gives by = is an input of the request, as ListQueryOperation sends it: the query (in place of the CAML built), the query options, the view.
+			foreach (ColumnInfo pseudo in Array.FindAll(columns.W(), c => StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false)))
+			{
+				SqlExpression given = select.GetCriteria() == null ? null : ColumnInfoProvider.G(select.GetCriteria(), pseudo.GetColumnName(), false);
+				if (given == null) continue;
+				string value = Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture);
+				if (StringHelper.sN(pseudo.GetColumnName(), "CAMLQuery")) client.SetQuery(value);
+				else client.Config(pseudo.GetColumnName() + "=" + value);
+			}
 			int pageSize = connection.GetIntProperty("PageSize", 1000);
 			if (pageSize > 0) client.Config("RowLimit=" + pageSize);
 			List<BuilderState> rows = new List<BuilderState>();

@@ -240,7 +240,8 @@ namespace ODataProvider
 			options.O("<QueryOptions>");
 			if (queryOptions.b() > 0)
 			{
-				options.K(queryOptions.l());
+				// The full QueryOptions element given (the queryoptions input, the QueryOptions pseudo column) goes as it is.
+				options.O(queryOptions.l());
 			}
 			else
 			{
@@ -270,8 +271,8 @@ namespace ODataProvider
 				options.K("<DateInUtc>");
 				options.K(dateInUtc ? "TRUE" : "FALSE");
 				options.K("</DateInUtc>");
+				options.K("</QueryOptions>");
 			}
-			options.K("</QueryOptions>");
 			this.AddParameter2("queryOptions", options.l());
 			this.AddEscapedParameter("webID", "");
 			ExecuteMethod(ListsService.l());

@@ -272,11 +272,12 @@ namespace ODataProvider
 		/// <summary>The options every data source starts from.</summary>
 		public static readonly EvdeFen.Sql.DbOptionBuilder v = new EvdeFen.Sql.DbOptionBuilder();
 
-		/// <summary>The connection asks the schemas' own options first (Schema=REST: RestProviderOptions); the lists' query evaluation is what the CAML of a SOAP list query carries (RestProviderOptions sets the REST one over it).</summary>
+		/// <summary>The connection asks the schemas' own options first (Schema=REST: RestProviderOptions); the lists' query evaluation is what the CAML of a SOAP list query carries (RestProviderOptions sets the REST one over it); the pseudo columns are the SOAP lists' (SYS_TABLECOLUMNS.RSD), inputs of GetListItems that the CAML does not filter on.</summary>
 		static ConfigAccess()
 		{
 			v.Config(EvdeFen.Sql.DbOptions.ProviderOptionsExtensionClass, typeof(RestProviderOptions));
 			v.Config(EvdeFen.Sql.DbOptions.QueryEvaluation, typeof(CamlQueryEvaluator));
+			v.Config(EvdeFen.Sql.DbOptions.PseudoColumns, new string[] { "CAMLQuery", "QueryOptions", "ViewId" });
 		}
 
 		/// <summary>The options every data source starts from.</summary>
