@@ -148,7 +148,7 @@ namespace SharePoint.Tests
             else if (api == "lists") result = Feed(Lists.Keys.Select(name => Entry("Web/Lists(guid'" + ListId(name) + "')", "SP.List",
                 "<d:Title>" + Esc(name) + "</d:Title><d:ItemCount m:type=\"Edm.Int32\">" + Lists[name].Count + "</d:ItemCount><d:EntityTypeName>" + Esc(name) + "List</d:EntityTypeName><d:ListItemEntityTypeFullName>SP.Data." + Esc(name) + "ListItem</d:ListItemEntityTypeFullName>")));
             else if (api == "$metadata") { result = Metadata(); type = "application/xml;charset=utf-8"; }
-            else if (items.Success) result = Items(items, request.Method, request.Body, context.Request.QueryString, out status);
+            else if (items.Success) try { result = Items(items, request.Method, request.Body, context.Request.QueryString, out status); } catch (InvalidOperationException e) { status = 400; result = RestError(e.Message); }
             else if (Files.ContainsKey(FilePath.Match(Uri.UnescapeDataString(api)).Groups[1].Value)) { result = Files[FilePath.Match(Uri.UnescapeDataString(api)).Groups[1].Value]; type = "application/octet-stream"; }
             else { status = 404; result = RestError("Resource not found for the segment '" + api + "'."); }
             if (result.StartsWith("{")) type = "application/json";
@@ -198,7 +198,7 @@ namespace SharePoint.Tests
             }
             string[] fields = query["$select"] == null ? null : query["$select"].Split(',');
             if (item != null) return Document(entry(item, fields));
-            IEnumerable<Dictionary<string, string>> rows = Lists[list].Where(row => query["$filter"] == null || Filter(query["$filter"], row));
+            IEnumerable<Dictionary<string, string>> rows = Lists[list].Where(row => query["$filter"] == null || Filter(query["$filter"], row) == true);
             if (query["$top"] != null) rows = rows.Take(int.Parse(query["$top"]));
             return Feed(rows.Select(row => entry(row, fields)));
         }
@@ -211,18 +211,27 @@ namespace SharePoint.Tests
             return "<?xml version=\"1.0\" encoding=\"utf-8\"?>" + entry.Replace("<entry>", "<entry xml:base=\"" + Url + "_api/\"" + AtomNamespaces + ">");
         }
 
-        /// <summary>Evaluates an OData $filter of comparisons (eq, ne, gt, ge, lt, le) joined by and/or on an item (Id is its ID).</summary>
-        private static bool Filter(string filter, Dictionary<string, string> row)
+        /// <summary>
+        /// Evaluates an OData $filter of comparisons (eq, ne, gt, ge, lt, le) joined by and/or (outside
+        /// parentheses), and not, which binds tighter than the comparisons and so takes a parenthesized
+        /// condition, on an item (Id is its ID). A comparison with a field the item lacks is null, which
+        /// and, or and not keep, as OData's lifted operators; only a true filter takes the item.
+        /// </summary>
+        private static bool? Filter(string filter, Dictionary<string, string> row)
         {
-            string[] ors = System.Text.RegularExpressions.Regex.Split(filter, " or ");
-            if (ors.Length > 1) return ors.Any(f => Filter(f, row));
-            string[] ands = System.Text.RegularExpressions.Regex.Split(filter, " and ");
-            if (ands.Length > 1) return ands.All(f => Filter(f, row));
+            filter = filter.Trim();
+            foreach (string join in new[] { " or ", " and " })
+                for (int i = 0, depth = 0; i < filter.Length; depth += filter[i] == '(' ? 1 : filter[i] == ')' ? -1 : 0, i++)
+                    if (depth == 0 && string.CompareOrdinal(filter, i, join, 0, join.Length) == 0)
+                        return join == " or " ? Filter(filter.Substring(0, i), row) | Filter(filter.Substring(i + 4), row) : Filter(filter.Substring(0, i), row) & Filter(filter.Substring(i + 5), row);
+            if (filter.StartsWith("not ") && !(filter[4] == '(' && filter.EndsWith(")"))) throw new InvalidOperationException("The operand of not is not a Boolean: " + filter);
+            if (filter.StartsWith("not ")) return !Filter(filter.Substring(4), row);
+            if (filter.StartsWith("(") && filter.EndsWith(")")) return Filter(filter.Substring(1, filter.Length - 2), row);
             System.Text.RegularExpressions.Match c = System.Text.RegularExpressions.Regex.Match(filter.Trim('(', ')', ' '), @"^(\w+) (eq|ne|gt|ge|lt|le) (?:'(.*)'|([\d.]+)[dmLf]?)$");
             if (!c.Success) throw new InvalidOperationException("$filter " + filter);
             string actual;
             row.TryGetValue(c.Groups[1].Value == "Id" ? "ID" : c.Groups[1].Value, out actual);
-            if (actual == null) return false;
+            if (actual == null) return null;
             string expected = c.Groups[3].Success ? c.Groups[3].Value : c.Groups[4].Value;
             double a, b;
             int order = !c.Groups[3].Success && double.TryParse(actual, out a) && double.TryParse(expected, out b) ? a.CompareTo(b) : string.CompareOrdinal(actual, expected);

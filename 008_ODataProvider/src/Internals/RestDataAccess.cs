@@ -112,7 +112,7 @@ namespace ODataProvider
 			{
 				ColumnInfo[] columns = GetColumns(null, null, table);
 				SharePointDataAccess.ColumnFinder.Refuse(statement.GetCriteria(), columns);
-				return new RowsResultSet(SharePointDataAccess.Project(parsed.GetSelect(), columns), Run("SYS_DATA.RSD", "GET", input, parsed, parameters).ToArray());
+				return new RowsResultSet(SharePointDataAccess.Project(parsed.GetSelect(), columns), Run("SYS_DATA.RSD", "GET", input, parsed, parameters, columns).ToArray());
 			}
 			if (parsed.GetInsert() != null)
 			{
@@ -124,7 +124,7 @@ namespace ODataProvider
 			ColumnInfo[] all = GetColumns(null, null, table), keys = Array.FindAll(all, c => c.GetIsKey());
 			SharePointDataAccess.ColumnFinder.Refuse(statement.GetCriteria(), all);
 			int changed = 0;
-			foreach (BuilderState row in Run("SYS_DATA.RSD", "GET", input, new SqlParser(select), parameters))
+			foreach (BuilderState row in Run("SYS_DATA.RSD", "GET", input, new SqlParser(select), parameters, all))
 			{
 				PropertyBag keyInput = new PropertyBag();
 				keyInput.AU("table", table);
@@ -191,7 +191,7 @@ namespace ODataProvider
 		/// script runtime's context: the inputs, this connection, the statement and its parameters as
 		/// the context's values. Gives the items it pushes.
 		/// </summary>
-		private List<BuilderState> Run(string scriptName, string method, PropertyBag inputs, SqlParser parsed, QueryParameterCollection parameters)
+		private List<BuilderState> Run(string scriptName, string method, PropertyBag inputs, SqlParser parsed, QueryParameterCollection parameters, ColumnInfo[] columns = null)
 		{
 			string script = catalog.GetScript(scriptName) ?? "";
 			if (method != null)
@@ -212,9 +212,28 @@ namespace ODataProvider
 			context.SetValue("parameters", parameters);
 			operation(new BusItemCaller(context));
 			if (!true.Equals(context.GetValue("filterincomplete"))) return rows.Items;
-			// The filter carried the WHERE only in part: the whole WHERE on each item, then the OFFSET and LIMIT.
+			// The filter carried the WHERE only in part: the whole WHERE on each item (but its conditions on pseudo columns), then the OFFSET and LIMIT.
 			SqlQueryStatement select = parsed.GetSelect();
-			return SharePointDataAccess.Page(rows.Items.FindAll(row => true.Equals(SharePointDataAccess.Evaluate(select.GetCriteria(), row, parameters))), select);
+			SqlExpression criteria = WithoutPseudoColumns(select.GetCriteria(), columns);
+			return SharePointDataAccess.Page(rows.Items.FindAll(row => criteria == null || true.Equals(SharePointDataAccess.Evaluate(criteria, row, parameters))), select);
+		}
+
+		/// <summary>
+		/// The WHERE without its AND-ed comparisons on a pseudo column of the list (its internal name
+		/// EvdeFen.…, as the translator reads it: the Filter the service takes as the $filter), of
+		/// which the items hold no value, as SqlMemoryQuery leaves them to the source; null when none is left.
+		/// </summary>
+		private static SqlExpression WithoutPseudoColumns(SqlExpression criteria, ColumnInfo[] columns)
+		{
+			SqlCondition and = criteria as SqlCondition;
+			if (and != null && and.GetLogicOp() == SqlLogicalOperator.And)
+			{
+				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
+				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
+			}
+			SqlCriteria comparison = criteria as SqlCriteria;
+			Func<SqlExpression, bool> pseudo = operand => operand is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlGeneralColumn)operand).GetColumnName()) && (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen."));
+			return comparison != null && (pseudo(comparison.GetLeft()) || pseudo(comparison.GetRight())) ? null : criteria;
 		}
 
 		/// <summary>The items an operation pushes, each a row under the names it gives.</summary>

@@ -659,11 +659,14 @@ namespace ODataProvider {
 			}
 			
 			string val;
-			// A pseudo filter string, when present, replaces the translated filter.
+			// A pseudo filter string, when present, replaces the translated filter; the rest of the
+			// WHERE is then not sent, and is evaluated on the items.
 			if(rewritten.X() > 0)
 				val = rewritten.ToString();
 			else
 				val = filter.ToString();
+			if(rewritten.X() > 0 && !(statement.GetCriteria() is EvdeFen.Sql.SqlCriteria))
+				filterComplete = false;
 			// Return the complete filter string.
 			return(val);
 		}
@@ -762,10 +765,10 @@ namespace ODataProvider {
 				// An OR with an unresolved side cannot be sent at all.
 				if((rightResult == TranslationResult.Unsupported || leftResult == TranslationResult.Unsupported) && logicOp == EvdeFen.Sql.SqlLogicalOperator.Or)
 					combined.V( 0 );
-				// With AND, an unsupported side may leave a dangling "not " from an enclosing NOT
+				// With AND, an unsupported side may leave a dangling "not (" from an enclosing NOT
 				// at the end of filter. Truncating it keeps the remaining text a valid expression.
-				if((rightResult == TranslationResult.Unsupported || leftResult == TranslationResult.Unsupported) && logicOp == EvdeFen.Sql.SqlLogicalOperator.And && filter.u("not ") == filter.X() - 4)
-					combined.V( filter.X() - 4 );
+				if((rightResult == TranslationResult.Unsupported || leftResult == TranslationResult.Unsupported) && logicOp == EvdeFen.Sql.SqlLogicalOperator.And && filter.u("not (") == filter.X() - 5)
+					combined.V( filter.X() - 5 );
 
 				// When the criteria isn't too long...
 				if(combined.X() > 0 && !(combined.X() + filter.X() >= 1000)) 
@@ -779,12 +782,15 @@ namespace ODataProvider {
 			}
 			else if(expression is EvdeFen.Sql.SqlConditionNot)
 			{
-				// A negated condition cannot be a key lookup.
+				// A negated condition cannot be a key lookup. Its condition goes in parentheses, as
+				// not binds tighter than the comparisons.
 				navigationState.ColumnMap = null;
-				filter.vQ("not ");
+				filter.vQ("not (");
 				result = this.BuildCondition(filter, rewritten, ((EvdeFen.Sql.SqlConditionNot)expression).GetCondition(), navigation, aliases);
 				if(result == TranslationResult.Unsupported)
-					filter.a( filter.X() - 4,filter.X());
+					filter.a( filter.X() - 5,filter.X());
+				else
+					filter.vQ(")");
 			}
 			// Resolve formula expressions as filters.
 			else if(expression is EvdeFen.Sql.SqlFormulaColumn)
