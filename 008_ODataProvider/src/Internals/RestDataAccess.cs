@@ -214,26 +214,8 @@ namespace ODataProvider
 			if (!true.Equals(context.GetValue("filterincomplete"))) return rows.Items;
 			// The filter carried the WHERE only in part: the whole WHERE on each item (but its conditions on pseudo columns), then the OFFSET and LIMIT.
 			SqlQueryStatement select = parsed.GetSelect();
-			SqlExpression criteria = WithoutPseudoColumns(select.GetCriteria(), columns);
+			SqlExpression criteria = SharePointDataAccess.WithoutPseudoColumns(select.GetCriteria(), columns);
 			return SharePointDataAccess.Page(rows.Items.FindAll(row => criteria == null || true.Equals(SharePointDataAccess.Evaluate(criteria, row, parameters))), select);
-		}
-
-		/// <summary>
-		/// The WHERE without its AND-ed comparisons on a pseudo column of the list (its internal name
-		/// EvdeFen.…, as the translator reads it: the Filter the service takes as the $filter), of
-		/// which the items hold no value, as SqlMemoryQuery leaves them to the source; null when none is left.
-		/// </summary>
-		private static SqlExpression WithoutPseudoColumns(SqlExpression criteria, ColumnInfo[] columns)
-		{
-			SqlCondition and = criteria as SqlCondition;
-			if (and != null && and.GetLogicOp() == SqlLogicalOperator.And)
-			{
-				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
-				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
-			}
-			SqlCriteria comparison = criteria as SqlCriteria;
-			Func<SqlExpression, bool> pseudo = operand => operand is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlGeneralColumn)operand).GetColumnName()) && (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen."));
-			return comparison != null && (pseudo(comparison.GetLeft()) || pseudo(comparison.GetRight())) ? null : criteria;
 		}
 
 		/// <summary>The items an operation pushes, each a row under the names it gives.</summary>

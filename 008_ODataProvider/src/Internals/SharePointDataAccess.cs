@@ -470,8 +470,8 @@ namespace ODataProvider
 			return value == null ? (bool?)null : true.Equals(value);
 		}
 
-		/// <summary>The WHERE without its AND-ed comparisons on a pseudo column, an input of the request (as the engine's SqlMemoryQuery leaves them to the source); null when none is left.</summary>
-		private static SqlExpression WithoutPseudoColumns(SqlExpression criteria, ColumnInfo[] columns)
+		/// <summary>The WHERE without its AND-ed comparisons on a pseudo column, an input of the request (SOAP: IsPseudoColumn; REST: its internal name EvdeFen.…, as the translator reads it), as the engine's SqlMemoryQuery leaves them to the source; null when none is left.</summary>
+		internal static SqlExpression WithoutPseudoColumns(SqlExpression criteria, ColumnInfo[] columns)
 		{
 			SqlCondition and = criteria as SqlCondition;
 			if (and != null && and.GetLogicOp() == SqlLogicalOperator.And)
@@ -479,7 +479,7 @@ namespace ODataProvider
 				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
 				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
 			}
-			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false));
+			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && (StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false) || (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen.")));
 			return criteria is SqlCriteria && (pseudo(((SqlCriteria)criteria).GetLeft()) || pseudo(((SqlCriteria)criteria).GetRight())) ? null : criteria;
 		}
 
