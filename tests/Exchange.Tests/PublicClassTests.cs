@@ -104,7 +104,7 @@ namespace Exchange.Tests {
 			}
 		}
 
-		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused.</summary>
+		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused, on Graph too before the dependency layer (gVC) reads the table's $metadata.</summary>
 		[Fact]
 		public void AParameterisedDeleteDeletesTheItemGivenOnly() {
 			List<string> requests = new List<string>();
@@ -119,6 +119,10 @@ namespace Exchange.Tests {
 				requests.Clear();
 				Assert.Contains("Unable to bind the parameter: @nope.", Assert.ThrowsAny<Exception>(() => Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = @nope", command.DeriveParameters())).Message);
 				Assert.Empty(requests);
+			}
+			using (LocalGraph graph = new LocalGraph(request => new[] { "application/xml", GraphTests.Metadata })) {
+				Assert.Contains("@nope", Assert.ThrowsAny<Exception>(() => GraphTests.Rows(GraphTests.Open(graph.Url), "SELECT subject FROM Events WHERE subject = @nope")).Message);
+				Assert.Empty(graph.Requests);
 			}
 		}
 

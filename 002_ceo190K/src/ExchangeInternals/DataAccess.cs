@@ -69,14 +69,6 @@ namespace ceo190K {
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
 				return new KN(connection).ExecuteQuery(query, parameters, behavior);
 			}
-			// Each parameter of the statement takes the value of the command's parameter of its name.
-			foreach (SqlValueExpression marker in parser.GetParameterList()) {
-				QueryParameter p = parameters.Get(marker.GetParameterName());
-				if (p == null) {
-					throw new bA("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
-				}
-				marker.UpdateValue(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
-			}
 			IrX values = GraphInput();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
@@ -247,8 +239,28 @@ namespace ceo190K {
 		}
 	}
 
+	/// <summary>
+	/// The outermost layer (gVj.m): each parameter of the statement takes the value of the command's
+	/// parameter of its name before a layer below reads the statement or sends a request; the
+	/// metadata tables (sys_...) read the parameters themselves (KN).
+	/// </summary>
 	internal class YV : ProxyIDataAccess {
 		public YV(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+
+		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
+			SqlParser parser = query.GetQuery();
+			string target = parser.GetStatement() == null ? null : parser.GetStatement().GetTableName();
+			if (parser.IsStoredProcedure() || target == null || !target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
+				foreach (SqlValueExpression marker in parser.GetParameterList()) {
+					QueryParameter p = parameters.Get(marker.GetParameterName());
+					if (p == null) {
+						throw new bA("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
+					}
+					marker.UpdateValue(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
+				}
+			}
+			return base.ExecuteQuery(query, parameters, behavior);
+		}
 	}
 
 	/// <summary>

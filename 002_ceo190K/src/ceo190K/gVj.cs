@@ -19,13 +19,12 @@ namespace ceo190K
                 Sql.IDataAccess sq = new OP(connection, qp);
                 Sql.IDataAccess dt = new HA(connection, sq);
                 Sql.IDataAccess ignsa = new IPE(connection, dt);
-                Sql.IDataAccess svc = new YV(connection, ignsa);
+                Sql.IDataAccess svc = ignsa;
                 if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
                 {
-                    Sql.IDataAccess cs = new gVC(connection, svc);
-                    return cs;
+                    svc = new gVC(connection, ignsa);
                 }
-                return svc;
+                return new YV(connection, svc);
             }
 
             Sql.IDataAccess qpE = new OH(connection, null);
