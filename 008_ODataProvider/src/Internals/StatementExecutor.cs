@@ -121,6 +121,12 @@ namespace ODataProvider
 		/// <summary>Prepares the parameters: each parameter of the statement needs a value given.</summary>
 		protected internal virtual void Eo()
 		{
+			foreach (SqlValueExpression marker in t == null ? new SqlCollection<SqlValueExpression>() : t.GetParameterList())
+			{
+				QueryParameter parameter = ColumnProvider.i(w, marker);
+				if (parameter == null) throw ErrorFactory2.e("CommandException", "Unable to bind the parameter: {0}.", marker.GetParameterName());
+				marker.UpdateValue(new SqlValue(parameter.GetDataType(), parameter.GetOriginalValue()));
+			}
 		}
 
 		/// <summary>BindTable: the table the statement names.</summary>

@@ -69,6 +69,9 @@ namespace ODataProvider
 
 		/// <summary>The value in the format (custom .NET format).</summary>
 		public string Z(string format) { return this.value.ToString(format, CultureInfo.InvariantCulture); }
+
+		/// <summary>The value as the statement's date values are written (a parameter's value read as text).</summary>
+		public override string ToString() { return new EvdeFen.Sql.SqlValue(EvdeFen.Sql.ColumnInfo.DATA_TYPE_TIMESTAMP, this.value).GetValueAsString(); }
 	}
 
 	/// <summary>Reads booleans from text.</summary>

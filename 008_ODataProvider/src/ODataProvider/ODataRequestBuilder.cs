@@ -1498,7 +1498,7 @@ namespace ODataProvider {
 				}
 				else
 				{
-					text = column.IsValueNull() ? "" : value.GetValueAsString("", this.Connection.GetSecondaryCache().O());
+					text = column.IsValueNull() || value.IsNull() ? "" : value.GetValueAsString("", this.Connection.GetSecondaryCache().O());
 				}
 			}
 			string result = text;
