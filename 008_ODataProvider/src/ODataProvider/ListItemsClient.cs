@@ -237,7 +237,6 @@ namespace ODataProvider
 			this.AddParameter2("viewFields", includeFieldsWithViewId ? viewFields.l() : viewId.b() > 0 ? "" : viewFields.l());
 			this.AddEscapedParameter("rowLimit", rowLimit.l());
 			ByteBuffer options = new ByteBuffer();
-			options.O("<QueryOptions>");
 			if (queryOptions.b() > 0)
 			{
 				// The full QueryOptions element given (the queryoptions input, the QueryOptions pseudo column) goes as it is.
@@ -245,6 +244,7 @@ namespace ODataProvider
 			}
 			else
 			{
+				options.O("<QueryOptions>");
 				if (subfolder.b() > 0)
 				{
 					options.K("<Folder>");
