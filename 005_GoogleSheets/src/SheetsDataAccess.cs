@@ -157,6 +157,8 @@ namespace GoogleSheets {
 			string tableScript = scripts.GetSchema(table + ".RSD");
 			if (IsMetadataTable(table, tableScript))
 				return next.ExecuteQuery(sqlQuery, parameters, behavior);
+			long kept = tableScript == null ? Keep(ref query, sqlQuery, parameters, behavior) : -1;
+			if (kept == 0) return new RowCountResultSet(0);
 			Criteria(query.GetStatement().GetCriteria(), input);
 			List<JsonWriter> rows;
 			if (tableScript != null) {
@@ -177,9 +179,47 @@ namespace GoogleSheets {
 				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
 				foreach (JsonWriter row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
-				return new RowCountResultSet(affected);
+				return new RowCountResultSet(kept > 0 ? kept : affected);
 			}
 			return new RowResultSet(GetColumns(null, null, table), rows);
+		}
+
+		/// <summary>
+		/// An UPDATE or DELETE on a sheet whose WHERE is not Id = value: the rows a SELECT with its
+		/// WHERE gives (evaluated in memory, as the enhanced SQL layer evaluates a SELECT's) are kept
+		/// as the table's #Temp sibling, one row an Id with the SET values, and the statement becomes
+		/// its sub-SELECT form (SELECT Id FROM [table#Temp], no WHERE), whose operation writes or
+		/// deletes those rows. The count of rows kept; -1 when the statement stays as it is.
+		/// </summary>
+		private long Keep(ref SqlParser query, SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior) {
+			SqlStatement statement = query.GetStatement();
+			if ((query.GetStatementType() != StatementType.UPDATE && query.GetStatementType() != StatementType.DELETE) || statement.GetCriteria() == null || SqlApiHelpers.HasSelectSource(statement))
+				return -1;
+			JsonWriter byId = new JsonWriter();
+			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
+			foreach (string key in byId.HP()) if (ErrorContext.YP(key, "Id")) return -1;
+			SqlSelectStatement select = new SqlSelectStatement();
+			select.SetTable((SqlTable)statement.GetTable().Clone());
+			select.GetColumns().Add(new SqlWildcardColumn());
+			select.SetCriteria((SqlConditionNode)statement.GetCriteria().Clone());
+			IResultSet result = new SqlMemoryQuery(this, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), sqlQuery.GetCommandType(), sqlQuery.GetQueryId(), sqlQuery.GetBatchId()), parameters, behavior);
+			int id = Array.FindIndex(result.GetMetadata(), c => ErrorContext.YP(c.GetColumnName(), "Id"));
+			string name = statement.GetTableName() + "#Temp";
+			ResultInfoReader tables = connection.v();
+			tables.X(name);
+			tables.j(result.GetMetadata());
+			long count = 0;
+			for (; result.Next(); count++)
+				tables.R(name, ConnectionHelpers.BuildRowParams(query, "id", Convert.ToString(result.GetValue(id), CultureInfo.InvariantCulture))[0]);
+			result.Close();
+			SqlSelectStatement source = new SqlSelectStatement();
+			source.SetTable(new SqlTable(statement.GetTable().GetCatalog(), statement.GetTable().GetSchema(), name));
+			source.GetColumns().Add(new SqlGeneralColumn("Id"));
+			query = (SqlParser)query.Clone();
+			query.GetStatement().SetCriteria(null);
+			if (query.GetUpdate() != null) query.GetUpdate().SetSelect(source);
+			else query.GetDelete().SetSelect(source);
+			return count;
 		}
 
 		/// <summary>A statement on a sheet: its operation runs until it gives no more rows (a SELECT reads page after page from the iterator it keeps).</summary>

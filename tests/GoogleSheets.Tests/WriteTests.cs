@@ -18,7 +18,7 @@ namespace GoogleSheets.Tests {
 			"{\"spreadsheetId\":\"" + Id + "\",\"properties\":{\"title\":\"Budget\",\"locale\":\"en_US\"},\"sheets\":[" +
 			"{\"properties\":{\"sheetId\":7,\"title\":\"Sheet1\",\"index\":0,\"sheetType\":\"GRID\",\"gridProperties\":{\"rowCount\":100,\"columnCount\":3}}}]}";
 		private const string Values =
-			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"],[\"Ann\",\"27\"]]}";
+			"{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"],[\"Ann\",\"27\"],[\"Cy\",\"31\"]]}";
 
 		private static string Respond(string target) {
 			if (target.StartsWith("/v4/spreadsheets/" + Id + "?")) return Spreadsheet;
@@ -73,6 +73,19 @@ namespace GoogleSheets.Tests {
 				Assert.Equal(1, Run(server, "UPDATE [Budget_Sheet1] SET Age = @x WHERE Id = @k", new GoogleSheetsParameter("@x", "26"), new GoogleSheetsParameter("@k", 3)));
 				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values:batchUpdate").Replace(" ", "");
 				Assert.Contains("\"data\":[{\"range\":\"'Sheet1'!B3\",\"majorDimension\":\"ROWS\",\"values\":[[\"26\"]]}]", body);
+			}
+		}
+
+		/// <summary>A WHERE other than Id = value takes the rows a SELECT with it gives: rows 2 and 4 are written, then deleted (the lower first), and each statement answers 2.</summary>
+		[Fact]
+		public void UpdateAndDeleteByAnotherColumnChangeTheRowsItSelects() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Assert.Equal(2, Run(server, "UPDATE [Budget_Sheet1] SET Name = 'Di' WHERE Age = 31"));
+				string body = Posted(server, "POST /v4/spreadsheets/" + Id + "/values:batchUpdate").Replace(" ", "");
+				Assert.Contains("\"data\":[{\"range\":\"'Sheet1'!A2\",\"majorDimension\":\"ROWS\",\"values\":[[\"Di\"]]},{\"range\":\"'Sheet1'!A4\",\"majorDimension\":\"ROWS\",\"values\":[[\"Di\"]]}]", body);
+				Assert.Equal(2, Run(server, "DELETE FROM [Budget_Sheet1] WHERE Age = 31"));
+				body = Posted(server, "POST /v4/spreadsheets/" + Id + ":batchUpdate").Replace(" ", "");
+				Assert.Contains("\"requests\":[{\"deleteDimension\":{\"range\":{\"sheetId\":7,\"dimension\":\"ROWS\",\"startIndex\":3,\"endIndex\":4}}},{\"deleteDimension\":{\"range\":{\"sheetId\":7,\"dimension\":\"ROWS\",\"startIndex\":1,\"endIndex\":2}}}]", body);
 			}
 		}
 
