@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Xml.Linq;
 using System.ComponentModel;
 using System.Data;
 using System.Data.CData.Exchange;
@@ -87,20 +88,12 @@ namespace Exchange.Tests {
 			}
 		}
 	
-		private const string Deleted = "<?xml version=\"1.0\" encoding=\"utf-8\"?><s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><m:DeleteItemResponse xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"><m:ResponseMessages><m:DeleteItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:DeleteItemResponseMessage></m:ResponseMessages></m:DeleteItemResponse></s:Body></s:Envelope>";
-
 		[Fact]
 		public void ADeleteOfTwoItemsReportsTwoRows() {
-			string item = "<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>";
-			int deletes = 0;
-			using (LocalEws ews = new LocalEws(request => {
-				if (request.Contains("<m:FindItem")) return SelectTests.FindItem().Replace(item, item + item.Replace("AAA2", "AAA3"));
-				if (request.Contains("<m:GetItem")) return SelectTests.GetItem();
-				deletes++;
-				return Deleted;
-			})) {
+			List<XElement> items = new List<XElement> { LocalEws.Item("AAA2", "Launch", "2024-03-01T09:00:00Z", "Single"), LocalEws.Item("AAA3", "Launch", "2024-03-08T09:00:00Z", "Single"), LocalEws.Item("AAA4", "Review", "2024-03-08T09:00:00Z", "Single") };
+			using (LocalEws ews = new LocalEws(request => LocalEws.Apply(items, request))) {
 				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Launch'").GetRowsAffected());
-				Assert.Equal(2, deletes);
+				Assert.Equal("Review", (string)Assert.Single(items).Element(items[0].Name.Namespace + "Subject"));
 			}
 		}
 
@@ -108,9 +101,10 @@ namespace Exchange.Tests {
 		[Fact]
 		public void AParameterisedDeleteDeletesTheItemGivenOnly() {
 			List<string> requests = new List<string>();
+			List<XElement> items = new List<XElement> { LocalEws.Item("AAA2", "Launch", "2024-03-01T09:00:00Z", "Single"), LocalEws.Item("AAA3", "Launch", "2024-03-08T09:00:00Z", "Single") };
 			using (LocalEws ews = new LocalEws(request => {
 				requests.Add(request);
-				return request.Contains("<m:FindItem") ? SelectTests.FindItem().Replace("<t:CalendarItem>", "<t:CalendarItem><t:ItemId Id=\"AAA3\"/></t:CalendarItem><t:CalendarItem>") : request.Contains("<m:GetItem") ? SelectTests.GetItem() : Deleted;
+				return LocalEws.Apply(items, request);
 			})) {
 				ExchangeCommand command = new ExchangeCommand();
 				command.Parameters.Add(new ExchangeParameter("@k", "AAA3"));
@@ -123,6 +117,31 @@ namespace Exchange.Tests {
 			using (LocalGraph graph = new LocalGraph(request => new[] { "application/xml", GraphTests.Metadata })) {
 				Assert.Contains("@nope", Assert.ThrowsAny<Exception>(() => GraphTests.Rows(GraphTests.Open(graph.Url), "SELECT subject FROM Events WHERE subject = @nope")).Message);
 				Assert.Empty(graph.Requests);
+			}
+		}
+
+		/// <summary>
+		/// A WHERE the FindItem restriction does not carry whole (an IN on ItemId, an OR with IsRecurring,
+		/// which no restriction takes) is applied to the rows read: a SELECT gives, and a DELETE deletes,
+		/// just the items it selects, on an endpoint that applies what it receives.
+		/// </summary>
+		[Fact]
+		public void AWhereTheRestrictionLeavesPartOfSelectsAndDeletesJustItsItems() {
+			List<XElement> items = new List<XElement> { LocalEws.Item("A1", "Board", "2025-11-03T10:00:00Z", "Single"), LocalEws.Item("A2", "Review", "2025-11-04T14:00:00Z", "Occurrence"),
+				LocalEws.Item("A3", "Lunch", "2025-11-05T12:00:00Z", "RecurringMaster"), LocalEws.Item("A4", "Gym", "2025-11-06T18:00:00Z", "Occurrence"), LocalEws.Item("A5", "Sync", "2025-11-07T08:00:00Z", "RecurringMaster") };
+			using (LocalEws ews = new LocalEws(request => LocalEws.Apply(items, request))) {
+				Func<string, string> ids = where => string.Join(",", Rows(Execute(ews.Url, "SELECT ItemId FROM [Calendar] WHERE " + where)));
+				Assert.Equal("A2,A4", ids("ItemId IN ('A2', 'A4')"));
+				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId IN ('A2', 'A4')").GetRowsAffected());
+				Assert.Equal("A1,A3", ids("Subject = 'Lunch' OR IsRecurring = true"));
+				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Lunch' OR IsRecurring = true").GetRowsAffected());
+				Assert.Equal("A5", string.Join(",", items.Select(i => i.Element(i.Name.Namespace + "ItemId").Attribute("Id").Value)));
+			}
+		}
+
+		private static IEnumerable<object> Rows(IResultSet result) {
+			while (result.Next()) {
+				yield return result.GetValue(0);
 			}
 		}
 

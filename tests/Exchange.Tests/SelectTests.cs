@@ -61,7 +61,7 @@ namespace Exchange.Tests {
 			return context.Published();
 		}
 
-		private static string Reply(string operation, string items) {
+		internal static string Reply(string operation, string items) {
 			return string.Format(Envelope, "<m:" + operation + "Response" + Messages + "><m:ResponseMessages><m:" + operation + "ResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode>" + items + "</m:" + operation + "ResponseMessage></m:ResponseMessages></m:" + operation + "Response>");
 		}
 

@@ -190,7 +190,7 @@ namespace ceo190K {
 			return chosen.ToArray();
 		}
 
-		/// <summary>"column = value" conditions joined by AND, as inputs under the column's name.</summary>
+		/// <summary>"column = value" and "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>
 		private static void Equalities(SqlExpression expression, IrX values) {
 			SqlCondition condition = expression as SqlCondition;
 			if (condition != null) {
@@ -201,6 +201,10 @@ namespace ceo190K {
 				return;
 			}
 			SqlCriteria criteria = expression as SqlCriteria;
+			SqlExpressionList list = criteria == null ? null : criteria.GetRight() as SqlExpressionList;
+			if (list != null && criteria.GetOperator() == ComparisonType.IN && criteria.GetLeft() is SqlGeneralColumn) {
+				values.yc(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName(), string.Join(",", Array.ConvertAll(list.GetExprList(), v => v.Evaluate().GetValueAsString(null))));
+			}
 			if (criteria == null || criteria.GetOperator() != ComparisonType.EQUAL) {
 				return;
 			}
@@ -223,19 +227,42 @@ namespace ceo190K {
 
 	/// <summary>
 	/// The enhanced-SQL layer (SupportEnhancedSQL): a SELECT with a join, GROUP BY, HAVING,
-	/// DISTINCT, an aggregate or a computed or aliased item runs in memory (the engine's
-	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE); other
-	/// statements go on as they are (the schema's query evaluation answers Partial also for
+	/// DISTINCT, an aggregate or a computed or aliased item, or on EWS with a WHERE (of which the
+	/// FindItem restriction or calendar view carries only a part), runs in memory (the engine's
+	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE); an
+	/// UPDATE or DELETE of an EWS item table runs for each item such a SELECT gives, by its ItemId.
+	/// Other statements go on as they are (the schema's query evaluation answers Partial also for
 	/// statements the service runs whole, e.g. Graph's flattened columns, so it is not asked).
 	/// </summary>
 	internal class IPE : ProxyIDataAccess {
 		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
-			if (SqlMemoryQuery.IsEnhanced(query)) {
+			SqlParser parser = query.GetQuery();
+			SqlStatement statement = parser.IsStoredProcedure() ? null : parser.GetStatement();
+			bool ews = statement != null && statement.GetTableName() != null && !statement.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && !AL.tS(connection.GetConnectionProperty("schema"), "msgraph");
+			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
-			return base.ExecuteQuery(query, parameters, behavior);
+			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || ItW.I(statement.GetTableName(), "Calendar_RequiredAttendees") || ItW.I(statement.GetTableName(), "Calendar_OptionalAttendees")) {
+				return base.ExecuteQuery(query, parameters, behavior);
+			}
+			SqlSelectStatement select = new SqlSelectStatement(statement.GetDialectProcessor());
+			select.SetTable(statement.GetTable());
+			select.GetColumns().Add(new SqlGeneralColumn("ItemId"));
+			select.SetCriteria(statement.GetCriteria());
+			IResultSet items = new SqlMemoryQuery(next, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), query.GetCommandType(), query.GetQueryId(), query.GetBatchId()), parameters, behavior);
+			SqlConditionNode where = statement.GetCriteria();
+			int affected = 0;
+			try {
+				while (items.Next()) {
+					statement.SetCriteria(new SqlCriteria(new SqlGeneralColumn("ItemId"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.STRING, (string)items.GetValue(0))));
+					affected += base.ExecuteQuery(query, parameters, behavior).GetRowsAffected();
+				}
+			} finally {
+				statement.SetCriteria(where);
+			}
+			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
 		}
 	}
 

@@ -431,10 +431,13 @@ namespace ceo190K
 			if (condition is SqlCondition)
 			{
 				SqlCondition sqlCondition = (SqlCondition)condition;
+				// Only the sides of an AND bound the calendar view; an OR of a side left out is not sent (the rest of the query applies it).
+				bool and = sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
+				IrX view = and ? restriction : null;
 				ItP tP = new ItP();
-				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, restriction);
+				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, view);
 				ItP tP2 = new ItP();
-				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, restriction);
+				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, view);
 				if (flag && flag2)
 				{
 					SqlLogicalOperator logicOp = sqlCondition.GetLogicOp();
@@ -476,7 +479,7 @@ namespace ceo190K
 					{
 						tP3 = tP2;
 					}
-					if (tP3 != null)
+					if (tP3 != null && and)
 					{
 						output.lq(tP3.ToString());
 						result = true;
@@ -529,13 +532,13 @@ namespace ceo190K
 								this.hasImpersonationUser = true;
 								result = false;
 							}
-							else if (text.Equals("parentfolderid"))
+							else if (text.Equals("parentfolderid") || (text.Equals("itemid") && text2.Equals("IN")))
 							{
 								result = false;
 							}
 							else
 							{
-								if (this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
+								if (restriction != null && !(condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
 								{
 									if (text.Equals("start"))
 									{
