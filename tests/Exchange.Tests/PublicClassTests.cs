@@ -123,7 +123,8 @@ namespace Exchange.Tests {
 		/// <summary>
 		/// A WHERE the FindItem restriction does not carry whole (an IN on ItemId, an OR with IsRecurring,
 		/// which no restriction takes) is applied to the rows read: a SELECT gives, and a DELETE deletes,
-		/// just the items it selects, on an endpoint that applies what it receives.
+		/// just the items it selects, on an endpoint that applies what it receives; an input the WHERE
+		/// gives (ItemChangeKey) goes with the item's DeleteItem.
 		/// </summary>
 		[Fact]
 		public void AWhereTheRestrictionLeavesPartOfSelectsAndDeletesJustItsItems() {
@@ -136,6 +137,8 @@ namespace Exchange.Tests {
 				Assert.Equal("A1,A3", ids("Subject = 'Lunch' OR IsRecurring = true"));
 				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Lunch' OR IsRecurring = true").GetRowsAffected());
 				Assert.Equal("A5", string.Join(",", items.Select(i => i.Element(i.Name.Namespace + "ItemId").Attribute("Id").Value)));
+				Assert.Equal(1, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = 'A5' AND ItemChangeKey = 'K9'").GetRowsAffected());
+				Assert.Contains("ChangeKey=\"K9\"", ews.LastRequest);
 			}
 		}
 

@@ -42,6 +42,11 @@ namespace ceo190K {
 			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
 		}
 
+		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (IPE) applies what the request leaves out.</summary>
+		private bool Enhanced {
+			get { return AL.tH(connection.GetConnectionProperty("supportenhancedsql"), true); }
+		}
+
 		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
 		private IrX GraphInput() {
 			IrX values = new IrX();
@@ -127,7 +132,17 @@ namespace ceo190K {
 				rows = all.ToArray();
 			}
 			if (parser.GetSelect() != null) {
-				return new ItemResultSet(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)), rows, -1, Data.awu);
+				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (ImpersonationUser, ItemChangeKey ...) is a
+				// pseudo column, whose AND-ed conditions SqlMemoryQuery leaves to the request.
+				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)));
+				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
+				pseudo.Add("ispseudocolumn", "true");
+				foreach (string input in Enhanced && !Graph ? values.nO() : new string[0]) {
+					if (!Array.Exists(connection.GetColumns(null, null, table), c => ItW.I(c.GetColumnName(), input))) {
+						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
+					}
+				}
+				return new ItemResultSet(columns.ToArray(), rows, -1, Data.awu);
 			}
 			int affected = 0;
 			foreach (IrX row in rows) {
@@ -190,8 +205,8 @@ namespace ceo190K {
 			return chosen.ToArray();
 		}
 
-		/// <summary>"column = value" and "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>
-		private static void Equalities(SqlExpression expression, IrX values) {
+		/// <summary>"column = value" and, with SupportEnhancedSQL, "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>
+		private void Equalities(SqlExpression expression, IrX values) {
 			SqlCondition condition = expression as SqlCondition;
 			if (condition != null) {
 				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
@@ -202,7 +217,7 @@ namespace ceo190K {
 			}
 			SqlCriteria criteria = expression as SqlCriteria;
 			SqlExpressionList list = criteria == null ? null : criteria.GetRight() as SqlExpressionList;
-			if (list != null && criteria.GetOperator() == ComparisonType.IN && criteria.GetLeft() is SqlGeneralColumn) {
+			if (Enhanced && list != null && criteria.GetOperator() == ComparisonType.IN && criteria.GetLeft() is SqlGeneralColumn) {
 				values.yc(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName(), string.Join(",", Array.ConvertAll(list.GetExprList(), v => v.Evaluate().GetValueAsString(null))));
 			}
 			if (criteria == null || criteria.GetOperator() != ComparisonType.EQUAL) {
@@ -230,7 +245,8 @@ namespace ceo190K {
 	/// DISTINCT, an aggregate or a computed or aliased item, or on EWS with a WHERE (of which the
 	/// FindItem restriction or calendar view carries only a part), runs in memory (the engine's
 	/// SqlMemoryQuery) over each table read below as SELECT * (one table with its WHERE); an
-	/// UPDATE or DELETE of an EWS item table runs for each item such a SELECT gives, by its ItemId.
+	/// UPDATE or DELETE of an EWS item table (not Folders, nor the attendee tables) runs for each item
+	/// such a SELECT gives, by its ItemId and the WHERE's AND-ed conditions on inputs (pseudo columns).
 	/// Other statements go on as they are (the schema's query evaluation answers Partial also for
 	/// statements the service runs whole, e.g. Graph's flattened columns, so it is not asked).
 	/// </summary>
@@ -244,7 +260,7 @@ namespace ceo190K {
 			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
-			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || ItW.I(statement.GetTableName(), "Calendar_RequiredAttendees") || ItW.I(statement.GetTableName(), "Calendar_OptionalAttendees")) {
+			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || ItW.I(statement.GetTableName(), "Calendar_RequiredAttendees") || ItW.I(statement.GetTableName(), "Calendar_OptionalAttendees") || ItW.I(statement.GetTableName(), "Folders")) {
 				return base.ExecuteQuery(query, parameters, behavior);
 			}
 			SqlSelectStatement select = new SqlSelectStatement(statement.GetDialectProcessor());
@@ -256,13 +272,23 @@ namespace ceo190K {
 			int affected = 0;
 			try {
 				while (items.Next()) {
-					statement.SetCriteria(new SqlCriteria(new SqlGeneralColumn("ItemId"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.STRING, (string)items.GetValue(0))));
+					statement.SetCriteria((SqlConditionNode)Inputs(where, new SqlCriteria(new SqlGeneralColumn("ItemId"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.STRING, (string)items.GetValue(0))), connection.GetColumns(null, null, statement.GetTableName())));
 					affected += base.ExecuteQuery(query, parameters, behavior).GetRowsAffected();
 				}
 			} finally {
 				statement.SetCriteria(where);
 			}
 			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+		}
+
+		/// <summary>A condition AND-ed with the WHERE's AND-ed conditions on a name the table lacks (an input: ImpersonationUser, ItemChangeKey ...).</summary>
+		private static SqlExpression Inputs(SqlExpression where, SqlExpression condition, ColumnInfo[] columns) {
+			SqlCondition and = where as SqlCondition;
+			if (and != null) {
+				return and.GetLogicOp() == SqlLogicalOperator.And ? Inputs(and.GetRight(), Inputs(and.GetLeft(), condition, columns), columns) : condition;
+			}
+			SqlGeneralColumn column = where is SqlCriteria ? ((SqlCriteria)where).GetLeft() as SqlGeneralColumn : null;
+			return column == null || Array.Exists(columns, c => ItW.I(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
 		}
 	}
 

@@ -41,6 +41,7 @@ namespace ceo190K {
 			}
 			P = readOnly.ToArray();
 			U = new gId(statement, djh, O.GetStatementType(), false);
+			U.enhancedSql = AL.tH(y.GetConnectionProperty("supportenhancedsql"), true);
 		}
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>

@@ -17,6 +17,9 @@ namespace ceo190K
 
 		private bool hasImpersonationUser;
 
+		/// <summary>SupportEnhancedSQL: the in-memory rest of the query (IPE) applies what the restriction leaves out.</summary>
+		internal bool enhancedSql;
+
 		private EvdeFen.Sql.SqlStatement statement = null;
 
 		private CP cache = null;
@@ -431,8 +434,8 @@ namespace ceo190K
 			if (condition is SqlCondition)
 			{
 				SqlCondition sqlCondition = (SqlCondition)condition;
-				// Only the sides of an AND bound the calendar view; an OR of a side left out is not sent (the rest of the query applies it).
-				bool and = sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
+				// With SupportEnhancedSQL, only the sides of an AND bound the calendar view and an OR of a side left out is not sent (the rest of the query applies it).
+				bool and = !this.enhancedSql || sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
 				IrX view = and ? restriction : null;
 				ItP tP = new ItP();
 				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, view);
@@ -532,13 +535,13 @@ namespace ceo190K
 								this.hasImpersonationUser = true;
 								result = false;
 							}
-							else if (text.Equals("parentfolderid") || (text.Equals("itemid") && text2.Equals("IN")))
+							else if (text.Equals("parentfolderid") || (this.enhancedSql && text.Equals("itemid") && text2.Equals("IN")))
 							{
 								result = false;
 							}
 							else
 							{
-								if (restriction != null && !(condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
+								if (restriction != null && !(this.enhancedSql && condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
 								{
 									if (text.Equals("start"))
 									{
