@@ -17,6 +17,9 @@ namespace ceo190K
 
 		private bool hasImpersonationUser;
 
+		/// <summary>SupportEnhancedSQL: the in-memory rest of the query (IPE) applies what the restriction leaves out.</summary>
+		internal bool enhancedSql;
+
 		private EvdeFen.Sql.SqlStatement statement = null;
 
 		private CP cache = null;
@@ -431,10 +434,13 @@ namespace ceo190K
 			if (condition is SqlCondition)
 			{
 				SqlCondition sqlCondition = (SqlCondition)condition;
+				// With SupportEnhancedSQL, only the sides of an AND bound the calendar view and an OR of a side left out is not sent (the rest of the query applies it).
+				bool and = !this.enhancedSql || sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
+				IrX view = and ? restriction : null;
 				ItP tP = new ItP();
-				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, restriction);
+				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, view);
 				ItP tP2 = new ItP();
-				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, restriction);
+				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, view);
 				if (flag && flag2)
 				{
 					SqlLogicalOperator logicOp = sqlCondition.GetLogicOp();
@@ -476,7 +482,7 @@ namespace ceo190K
 					{
 						tP3 = tP2;
 					}
-					if (tP3 != null)
+					if (tP3 != null && and)
 					{
 						output.lq(tP3.ToString());
 						result = true;
@@ -529,13 +535,13 @@ namespace ceo190K
 								this.hasImpersonationUser = true;
 								result = false;
 							}
-							else if (text.Equals("parentfolderid"))
+							else if (text.Equals("parentfolderid") || (this.enhancedSql && text.Equals("itemid") && text2.Equals("IN")))
 							{
 								result = false;
 							}
 							else
 							{
-								if (this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
+								if (restriction != null && !(this.enhancedSql && condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
 								{
 									if (text.Equals("start"))
 									{
