@@ -134,11 +134,12 @@ namespace ceo190K {
 			if (parser.GetSelect() != null) {
 				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (ImpersonationUser, ItemChangeKey ...) is a
 				// pseudo column, whose AND-ed conditions SqlMemoryQuery leaves to the request.
-				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), connection.GetColumns(null, null, table)));
+				ColumnInfo[] tableColumns = connection.GetColumns(null, null, table);
+				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), tableColumns));
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
 				foreach (string input in Enhanced && !Graph ? values.nO() : new string[0]) {
-					if (!Array.Exists(connection.GetColumns(null, null, table), c => ItW.I(c.GetColumnName(), input))) {
+					if (!Array.Exists(tableColumns, c => ItW.I(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}
 				}
