@@ -185,7 +185,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>
-		/// An UPDATE or DELETE on a sheet whose WHERE is not Id = value: the rows a SELECT with its
+		/// An UPDATE or DELETE on a sheet whose WHERE is not Id = value, or that has none: the rows a SELECT with its
 		/// WHERE gives (evaluated in memory, as the enhanced SQL layer evaluates a SELECT's) are kept
 		/// as the table's #Temp sibling, one row an Id with the SET values, and the statement becomes
 		/// its sub-SELECT form (SELECT Id FROM [table#Temp], no WHERE), whose operation writes or
@@ -193,7 +193,7 @@ namespace GoogleSheets {
 		/// </summary>
 		private long Keep(ref SqlParser query, SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior) {
 			SqlStatement statement = query.GetStatement();
-			if ((query.GetStatementType() != StatementType.UPDATE && query.GetStatementType() != StatementType.DELETE) || statement.GetCriteria() == null || SqlApiHelpers.HasSelectSource(statement))
+			if ((query.GetStatementType() != StatementType.UPDATE && query.GetStatementType() != StatementType.DELETE) || SqlApiHelpers.HasSelectSource(statement))
 				return -1;
 			JsonWriter byId = new JsonWriter();
 			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
@@ -201,7 +201,7 @@ namespace GoogleSheets {
 			SqlSelectStatement select = new SqlSelectStatement();
 			select.SetTable((SqlTable)statement.GetTable().Clone());
 			select.GetColumns().Add(new SqlWildcardColumn());
-			select.SetCriteria((SqlConditionNode)statement.GetCriteria().Clone());
+			select.SetCriteria(statement.GetCriteria() == null ? null : (SqlConditionNode)statement.GetCriteria().Clone());
 			IResultSet result = new SqlMemoryQuery(this, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), sqlQuery.GetCommandType(), sqlQuery.GetQueryId(), sqlQuery.GetBatchId()), parameters, behavior);
 			int id = Array.FindIndex(result.GetMetadata(), c => ErrorContext.YP(c.GetColumnName(), "Id"));
 			string name = statement.GetTableName() + "#Temp";

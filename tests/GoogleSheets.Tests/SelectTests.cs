@@ -48,6 +48,22 @@ namespace GoogleSheets.Tests {
 			}
 		}
 
+		/// <summary>A blank row between filled rows (a [] in the values read) is left out, and the rows after it keep their sheet row numbers as Ids.</summary>
+		[Fact]
+		public void BlankRowIsLeftOutAndTheRowsAfterItKeepTheirIds() {
+			string values = "{\"range\":\"Sheet1!A1:C100\",\"majorDimension\":\"ROWS\",\"values\":[[\"Name\",\"Age\"],[\"Bob\",\"31\"],[],[\"Ann\"],[\"Cy\",\"27\"]]}";
+			using (LocalSheetsServer server = new LocalSheetsServer(target =>
+				target.StartsWith("/v4/spreadsheets/" + DriveTests.Id + "/values/") ? values :
+				target.StartsWith("/v4/spreadsheets/" + DriveTests.Id + "?") ? Spreadsheet : null)) {
+				DataConnectionCore connection = DriveTests.Connect(server, "Spreadsheet", DriveTests.Id, "NullValueMode", "ReadAsNull");
+				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
+				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "SELECT * FROM [Budget_Sheet1]");
+				DataTable table = new DataTable();
+				table.Load(new GoogleSheetsDataReader(statement.ExecuteResultSet(new QueryParameterCollection()), "Budget_Sheet1", 0));
+				Assert.Equal(new[] { "2 Bob", "4 Ann", "5 Cy" }, table.Rows.Cast<DataRow>().Select(r => r["Id"] + " " + r["Name"]).ToArray());
+			}
+		}
+
 		/// <summary>
 		/// The Sheets table runs its script: the LISTSHEETS operation reads the spreadsheet named by
 		/// the Spreadsheet setting and gives a row a sheet, with the spreadsheet's id and name.

@@ -108,7 +108,7 @@ namespace GoogleSheets {
 			try {
 				for (int i = offset; i < offset + count; i++) tokens.Take(e[i]);
 			} catch (Exception error) {
-				b = error;
+				if (b == null) b = error;
 			}
 		}
 
@@ -466,6 +466,8 @@ namespace GoogleSheets {
 		public void End() {
 			if (!open) return;
 			open = false;
+			// A row without values (a blank sheet row, []) has one null value, as the column writer reads an empty row.
+			if (values.Count == 0) values.Add(null);
 			done.Enqueue(new KeyValuePair<ArrayList, JsonObjectMap>(values, names));
 		}
 
