@@ -35,7 +35,7 @@ namespace Exchange.Tests {
 
 		/// <summary>
 		/// Answers a request as a store of items would: FindItem gives the items its restriction and
-		/// calendar view hold for, GetItem the items it names, UpdateItem sets the fields it sends and
+		/// calendar view hold for, GetItem the items it names (a GetItem without an id fails schema validation, as EWS's does), UpdateItem sets the fields it sends and
 		/// DeleteItem removes the item.
 		/// </summary>
 		internal static string Apply(List<XElement> items, string request) {
@@ -47,7 +47,7 @@ namespace Exchange.Tests {
 					return SelectTests.FindItem().Replace("<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/></t:CalendarItem>", string.Concat(items.Where(i => (restriction == null || Holds(restriction.Elements().First(), i))
 						&& (view == null || (Value(i, "Start").CompareTo(Value(view, "@EndDate")) < 0 && Value(i, "End").CompareTo(Value(view, "@StartDate")) > 0)))));
 				case "GetItem":
-					return SelectTests.Reply("GetItem", "<m:Items>" + string.Concat(items.Where(i => ids.Contains(Id(i)))) + "</m:Items>");
+					return ids.Count == 0 ? "<s:Envelope xmlns:s=\"http://schemas.xmlsoap.org/soap/envelope/\"><s:Body><s:Fault><faultcode>a:ErrorSchemaValidation</faultcode><faultstring>The request failed schema validation.</faultstring></s:Fault></s:Body></s:Envelope>" : SelectTests.Reply("GetItem", "<m:Items>" + string.Concat(items.Where(i => ids.Contains(Id(i)))) + "</m:Items>");
 				case "UpdateItem":
 					XElement updated = items.First(i => Id(i) == ids[0]);
 					foreach (XElement field in body.Descendants(T + "SetItemField")) {

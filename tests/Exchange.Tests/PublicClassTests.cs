@@ -142,6 +142,25 @@ namespace Exchange.Tests {
 			}
 		}
 
+		/// <summary>
+		/// On an endpoint that refuses a GetItem without an id, as EWS does: a DELETE whose WHERE finds
+		/// no item sends no GetItem and answers 0; a lone bound on Start is a restriction, not a
+		/// one-day calendar view, so the SELECT gives every item starting after it.
+		/// </summary>
+		[Fact]
+		public void AWhereFindingNoItemSendsNoGetItemAndALoneStartBoundGivesEveryLaterItem() {
+			List<string> requests = new List<string>();
+			List<XElement> items = new List<XElement> { LocalEws.Item("B1", "Intro", "2025-12-01T09:00:00Z", "Single"), LocalEws.Item("B2", "Audit", "2025-12-03T09:00:00Z", "Single"), LocalEws.Item("B3", "Wrap", "2025-12-09T09:00:00Z", "Single") };
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return LocalEws.Apply(items, request);
+			})) {
+				Assert.Equal(0, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Nothing'").GetRowsAffected());
+				Assert.DoesNotContain(requests, r => r.Contains("<m:GetItem"));
+				Assert.Equal("B2,B3", string.Join(",", Rows(Execute(ews.Url, "SELECT ItemId FROM [Calendar] WHERE [Start] >= '2025-12-02'"))));
+			}
+		}
+
 		private static IEnumerable<object> Rows(IResultSet result) {
 			while (result.Next()) {
 				yield return result.GetValue(0);

@@ -103,6 +103,9 @@ namespace ceo190K {
 
 			SqlStatement statement = parser.GetStatement();
 			string table = statement.GetTableName();
+			if (Enhanced && !Graph) {
+				Known(statement.GetCriteria(), connection.GetColumns(null, null, table));
+			}
 			Equalities(statement.GetCriteria(), values);
 			if (parser.GetSelect() == null && statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
@@ -132,7 +135,7 @@ namespace ceo190K {
 				rows = all.ToArray();
 			}
 			if (parser.GetSelect() != null) {
-				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (ImpersonationUser, ItemChangeKey ...) is a
+				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (one of Inputs, as Known leaves no other) is a
 				// pseudo column, whose AND-ed conditions SqlMemoryQuery leaves to the request.
 				ColumnInfo[] tableColumns = connection.GetColumns(null, null, table);
 				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), tableColumns));
@@ -204,6 +207,27 @@ namespace ceo190K {
 				}
 			}
 			return chosen.ToArray();
+		}
+
+		/// <summary>The inputs of the EWS requests that a WHERE may give under a name the table lacks (the requests read them from their input).</summary>
+		private static readonly string[] Inputs = { "ImpersonationUser", "ImpersonationType", "ItemChangeKey", "SharedMailboxEmail", "SendMeetingInvitations", "SendCancellationsMode", "DeleteType", "IncludeMimeContent" };
+
+		/// <summary>Refuses a column of the WHERE that is neither the table's nor one of Inputs, as SqlMemoryQuery refuses an unknown column, but before any request.</summary>
+		private static void Known(SqlExpression expression, ColumnInfo[] columns) {
+			if (expression is SqlCondition) {
+				Known(((SqlCondition)expression).GetLeft(), columns);
+				Known(((SqlCondition)expression).GetRight(), columns);
+			} else if (expression is SqlConditionNot) {
+				Known(((SqlConditionNot)expression).GetCondition(), columns);
+			} else if (expression is SqlCriteria) {
+				Known(((SqlCriteria)expression).GetLeft(), columns);
+				Known(((SqlCriteria)expression).GetRight(), columns);
+			} else if (expression is SqlGeneralColumn) {
+				string name = ((SqlGeneralColumn)expression).GetColumnName();
+				if (!Array.Exists(columns, c => ItW.I(c.GetColumnName(), name)) && !Array.Exists(Inputs, i => ItW.I(i, name))) {
+					throw new bA("", XI.u("The column {0} does not exist.", name));
+				}
+			}
 		}
 
 		/// <summary>"column = value" and, with SupportEnhancedSQL, "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>

@@ -232,6 +232,9 @@ internal class gIC:gIA, IW,HV{
     }
     if(operation.Equals(getItemOperation) && !includeContent){
       itemid=AL.fM(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
+      if(AL.fM(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
+        return;
+      }
 		}
 		
     //give preference to the next page, which gets assigned to itemid@id and operattion for the next execute

@@ -494,13 +494,18 @@ namespace ceo190K
 				SqlCriteria sqlCriteria;
 				if (condition is SqlConditionNot)
 				{
+					// With SupportEnhancedSQL, a NOT over AND or OR is left out (the rest of the query applies it).
+					if (this.enhancedSql && !(((SqlConditionNot)condition).GetCondition() is SqlCriteria))
+					{
+						return false;
+					}
 					sqlCriteria = (SqlCriteria)((SqlConditionNot)condition).GetCondition();
 				}
 				else
 				{
 					sqlCriteria = (SqlCriteria)condition;
 				}
-				ComparisonType @operator = sqlCriteria.GetOperator();
+				ComparisonType @operator = Mirrored(sqlCriteria);
 				if (!this.IsSupportedOperator(@operator))
 				{
 					result = false;
@@ -541,18 +546,18 @@ namespace ceo190K
 							}
 							else
 							{
-								if (restriction != null && !(this.enhancedSql && condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && (object.Equals(@operator, ComparisonType.BIGGER_EQUAL) || object.Equals(@operator, ComparisonType.SMALLER_EQUAL)))
+								if (restriction != null && !(this.enhancedSql && condition is SqlConditionNot) && this.statement.GetTableName().ToLower().Equals("calendar") && object.Equals(@operator, text.Equals("start") ? ComparisonType.BIGGER_EQUAL : ComparisonType.SMALLER_EQUAL))
 								{
 									if (text.Equals("start"))
 									{
 										this.hasCalendarStart = true;
-										restriction.yh("UseCalendarView", "true");
+										if (this.hasCalendarEnd) restriction.yh("UseCalendarView", "true");
 										restriction.yh("CalendarStartValue", value);
 									}
 									else if (text.Equals("end"))
 									{
 										this.hasCalendarEnd = true;
-										restriction.yh("UseCalendarView", "true");
+										if (this.hasCalendarStart) restriction.yh("UseCalendarView", "true");
 										restriction.yh("CalendarEndValue", value);
 									}
 								}
@@ -832,6 +837,24 @@ namespace ceo190K
 				value = AI.p(value, false, true).yj("");
 			}
 			return value;
+		}
+
+		/// <summary>The operator of a comparison as read with its column first (ms.l puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
+		private static ComparisonType Mirrored(SqlCriteria criteria)
+		{
+			ComparisonType comparison = criteria.GetOperator();
+			if (criteria.GetLeft() is SqlColumn || !(criteria.GetRight() is SqlColumn))
+			{
+				return comparison;
+			}
+			switch (comparison)
+			{
+				case ComparisonType.BIGGER: return ComparisonType.SMALLER;
+				case ComparisonType.SMALLER: return ComparisonType.BIGGER;
+				case ComparisonType.BIGGER_EQUAL: return ComparisonType.SMALLER_EQUAL;
+				case ComparisonType.SMALLER_EQUAL: return ComparisonType.BIGGER_EQUAL;
+				default: return comparison;
+			}
 		}
 
 		private bool IsSupportedOperator(ComparisonType comparison)
