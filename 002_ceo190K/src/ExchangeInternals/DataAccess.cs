@@ -103,8 +103,10 @@ namespace ceo190K {
 
 			SqlStatement statement = parser.GetStatement();
 			string table = statement.GetTableName();
-			if (Enhanced && !Graph) {
-				Known(statement.GetCriteria(), connection.GetColumns(null, null, table));
+			bool inputs = Enhanced && !Graph;
+			ColumnInfo[] tableColumns = inputs || parser.GetSelect() != null ? connection.GetColumns(null, null, table) : null;
+			if (inputs) {
+				ColumnFinder.Refuse(statement.GetCriteria(), tableColumns);
 			}
 			Equalities(statement.GetCriteria(), values);
 			if (parser.GetSelect() == null && statement.GetColumns() != null) {
@@ -135,13 +137,12 @@ namespace ceo190K {
 				rows = all.ToArray();
 			}
 			if (parser.GetSelect() != null) {
-				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (one of Inputs, as Known leaves no other) is a
+				// With SupportEnhancedSQL, an input the WHERE gives under a name the table lacks (one of Inputs, as ColumnFinder leaves no other) is a
 				// pseudo column, whose AND-ed conditions SqlMemoryQuery leaves to the request.
-				ColumnInfo[] tableColumns = connection.GetColumns(null, null, table);
 				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), tableColumns));
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
-				foreach (string input in Enhanced && !Graph ? values.nO() : new string[0]) {
+				foreach (string input in inputs ? values.nO() : new string[0]) {
 					if (!Array.Exists(tableColumns, c => ItW.I(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}
@@ -213,20 +214,18 @@ namespace ceo190K {
 		private static readonly string[] Inputs = { "ImpersonationUser", "ImpersonationType", "ItemChangeKey", "SharedMailboxEmail", "SendMeetingInvitations", "SendCancellationsMode", "DeleteType", "IncludeMimeContent" };
 
 		/// <summary>Refuses a column of the WHERE that is neither the table's nor one of Inputs, as SqlMemoryQuery refuses an unknown column, but before any request.</summary>
-		private static void Known(SqlExpression expression, ColumnInfo[] columns) {
-			if (expression is SqlCondition) {
-				Known(((SqlCondition)expression).GetLeft(), columns);
-				Known(((SqlCondition)expression).GetRight(), columns);
-			} else if (expression is SqlConditionNot) {
-				Known(((SqlConditionNot)expression).GetCondition(), columns);
-			} else if (expression is SqlCriteria) {
-				Known(((SqlCriteria)expression).GetLeft(), columns);
-				Known(((SqlCriteria)expression).GetRight(), columns);
-			} else if (expression is SqlGeneralColumn) {
-				string name = ((SqlGeneralColumn)expression).GetColumnName();
-				if (!Array.Exists(columns, c => ItW.I(c.GetColumnName(), name)) && !Array.Exists(Inputs, i => ItW.I(i, name))) {
-					throw new bA("", XI.u("The column {0} does not exist.", name));
+		private sealed class ColumnFinder : SqlModifier {
+			private ColumnInfo[] columns;
+
+			public static void Refuse(SqlExpression criteria, ColumnInfo[] columns) {
+				if (criteria != null) new ColumnFinder { columns = columns }.Visit(criteria);
+			}
+
+			protected override SqlColumn Visit(SqlColumn column) {
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => ItW.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => ItW.I(i, column.GetColumnName()))) {
+					throw new bA("", XI.u("The column {0} does not exist.", column.GetColumnName()));
 				}
+				return base.Visit(column);
 			}
 		}
 
