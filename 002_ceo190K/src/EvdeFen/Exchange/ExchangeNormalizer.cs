@@ -68,7 +68,7 @@ namespace EvdeFen.Exchange
                             // Each value makes its own query with the normalized criteria plus one
                             // equality on the mapped column; single quotes are doubled, e.g.
                             // O'Neil becomes 'O''Neil'.
-                            tQueries[i] = new EvdeFen.Sql.SQLQuery(SqlParser.Parse("SELECT " + SelectColumns(qOrgQuery) + " FROM " + sTable + " WHERE " + sCriteria + colMap + "='" + (nl.Get(i) ?? "").Replace("'", "''") + "'"), 1);
+                            tQueries[i] = new EvdeFen.Sql.SQLQuery(SqlParser.Parse("SELECT " + SelectColumns(qOrgQuery) + " FROM " + sTable + " WHERE " + (String.IsNullOrEmpty(sCriteria) ? "" : "(" + sCriteria + ") AND ") + colMap + "='" + (nl.Get(i) ?? "").Replace("'", "''") + "'"), 1);
                         }
                     }
                 }
