@@ -67,15 +67,19 @@ namespace ceo190K {
           throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
-        // For example, with "Folder" this gives .../Folders/Folder/FolderId, whose Id and
+        // The folder element is named after the folder's type, so each type in ggb.b is tried,
+        // as GetFolder does: with "Folder" this gives .../Folders/Folder/FolderId, whose Id and
         // ChangeKey attributes become the output columns.
-        string folders = string.Format(GRID_BASE, "Folder");
-        responseSchema.j(folders + "@Id", "FolderId");
-        responseSchema.j(folders + "@ChangeKey", "ChangeKey");
-        log.P(responseSchema, folders, false);
-        log.m(xml);
+        foreach (string folderType in ggb.b) {
+          string folders = string.Format(GRID_BASE, folderType);
+          responseSchema = new IOj();
+          responseSchema.j(folders + "@Id", "FolderId");
+          responseSchema.j(folders + "@ChangeKey", "ChangeKey");
+          log.P(responseSchema, folders, false);
+          log.m(xml);
 
-        log.I();
+          log.I();
+        }
       }
       catch (Exception ex1) {
         // Only a SOAP fault reply is rewritten here; the ExchangeException thrown above is wrapped
