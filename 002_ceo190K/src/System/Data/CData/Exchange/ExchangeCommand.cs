@@ -15,8 +15,8 @@ namespace System.Data.CData.Exchange {
        private ExchangeCommand.ReaderQueryEventHandler _readerQueryEvent;
        private static global::EvdeFen.Sql.DefaultConnection DEFAULT_CONNECTION = new global::EvdeFen.Sql.DefaultConnection(global::EvdeFen.Sql.TimeZoneOption.Default);
        /// <summary>
-       /// Parsed SQL is cached per command, keyed by the lower-cased command text, so texts
-       /// differing only in letter case share one parser.
+       /// Parsed SQL is cached per command, keyed by the exact command text, so texts
+       /// differing only in letter case get separate parsers.
        /// </summary>
        private global::EvdeFen.Sql.ConcurrentLRUCache<string, global::EvdeFen.Sql.SqlParser> _sqlParsers;
 
@@ -409,8 +409,8 @@ namespace System.Data.CData.Exchange {
 
 	internal override global::EvdeFen.Sql.SqlParser GetSqlParser(string commandText)
 	{
-		// ToLower uses the current culture, so the cache key can vary with the thread culture.
-		string lowerCaseCommandText = commandText.ToLower();
+		// The exact text is the cache key, so letter case is kept.
+		string lowerCaseCommandText = commandText;
 		// Check then put is not atomic. Concurrent callers may both parse, but both store an
 		// equivalent parser.
 		if (_sqlParsers.ContainsKey(lowerCaseCommandText))
