@@ -242,6 +242,7 @@ namespace System.Data.CData.Exchange {
 			set {
 				E();
 				k = value;
+				connString = null;
 			}
 		}
 	
@@ -522,10 +523,10 @@ namespace System.Data.CData.Exchange {
 		public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
 			if (schemaDefinition == null) {
 				// Passing null clears any schema definition set earlier.
-				w.Y(null);
+				DataConnection.Y(null);
 			}
 			else {
-				w.Y(new SchemaDefinitionAdapter(schemaDefinition));
+				DataConnection.Y(new SchemaDefinitionAdapter(schemaDefinition));
 			}
 		}
 
