@@ -1096,12 +1096,12 @@ namespace System.Data.CData.OAuthUtilities {
 				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
 			} else{
 				if(!AL.fM(this.ConsumerKey)) {
-					// client_id and client_secret are appended without encoding, unlike username,
-					// password and scope.
-					sb.lq("&client_id=").lq(this.ConsumerKey);
+					// client_id and client_secret are encoded like username, password and
+					// scope.
+					sb.lq("&client_id=").lq(AL.ff(this.ConsumerKey));
 				}
 				if(!AL.fM(this.ConsumerSecret)) {
-					sb.lq("&client_secret=").lq(this.ConsumerSecret);
+					sb.lq("&client_secret=").lq(AL.ff(this.ConsumerSecret));
 				}
 			}
 
