@@ -83,6 +83,23 @@ namespace Exchange.Tests {
 			}
 		}
 
+		/// <summary>An indexed field (a contact's email or phone entry) goes with its index and its entry's Key.</summary>
+		[Fact]
+		public void UpdateOfAnIndexedFieldSendsItsIndexAndKey() {
+			List<string> requests = new List<string>();
+			using (LocalEws ews = new LocalEws(request => {
+				requests.Add(request);
+				return Reply(request.Contains("<m:GetItem") ? "GetItem" : "UpdateItem", "<m:Items><t:Contact><t:ItemId Id=\"C1\" ChangeKey=\"CK1\"/></t:Contact></m:Items>");
+			})) {
+				Run(new gIH(), ews, "UPDATE [Contacts] SET EmailAddress1 = 'bob@example.test', BusinessPhone = '555 0100' WHERE ItemId = 'C1'", "C1");
+
+				string update = requests[requests.Count - 1];
+				Assert.Contains("<t:IndexedFieldURI FieldURI=\"contacts:EmailAddress\" FieldIndex=\"EmailAddress1\">", update);
+				Assert.Contains("<t:Entry Key=\"EmailAddress1\">bob@example.test</t:Entry>", update);
+				Assert.Contains("<t:Entry Key=\"BusinessPhone\">555 0100</t:Entry>", update);
+			}
+		}
+
 		[Fact]
 		public void InsertSendsCreateItemAndReturnsTheNewId() {
 			List<string> requests = new List<string>();

@@ -176,13 +176,13 @@ namespace ceo190K {
                         map.tk(path, fieldUri);
                         setFields.Add(path);
                     } else {
-                        // Indexed fields write both FieldURI and FieldIndex. Both are keyed to the
-                        // field URI here, and later use of the map decides what is emitted.
+                        // Indexed fields write both FieldURI and FieldIndex, from the field URI and
+                        // the field's index.
                         path = changePath + "/t:IndexedFieldURI@FieldURI";
                         map.tk(path, fieldUri);
                         setFields.Add(path);
                         path = changePath + "/t:IndexedFieldURI@FieldIndex";
-                        map.tk(path, fieldUri);
+                        map.tk(path, fieldIndex);
                         setFields.Add(path);
                     }
 
@@ -206,10 +206,10 @@ namespace ceo190K {
                         }
 
                         // "{key}" marks where the Key attribute belongs. The text before the
-                        // marker becomes keyPath, and the marker itself is removed from the value
-                        // path.
+                        // marker, prefixed like the value path, becomes keyPath, and the marker
+                        // itself is removed from the value path.
                         if (path.IndexOf("{key}") > -1) {
-                            keyPath = path.Substring(0, path.IndexOf("{key}"));
+                            keyPath = AddPrefix("t", elementName, path.Substring(0, path.IndexOf("{key}")));
                             path = path.Replace("{key}", "");
                         } else if (path.IndexOf("{rec_type}") > -1) {
                             path = path.Replace("{rec_type}", Y());
@@ -269,10 +269,10 @@ namespace ceo190K {
                                     // The Key attribute goes on the element that held "{key}", or
                                     // otherwise on the value element itself.
                                     map.tk(keyPath + "@Key", fieldIndex);
-                                    setFields.Add(keyPath);
+                                    setFields.Add(keyPath + "@Key");
                                 } else {
                                     map.tk(path + "@Key", fieldIndex);
-                                    setFields.Add(path);
+                                    setFields.Add(path + "@Key");
                                 }
                             }
                         }
@@ -313,8 +313,8 @@ namespace ceo190K {
         }
 
         /// <summary>
-        /// Overwrite conflict resolution is always sent. Folder "calendar" (matched
-        /// case-sensitively) and any folder name containing "attendees" add the meeting-invitation
+        /// Overwrite conflict resolution is always sent. Folder "calendar" (case ignored, like the
+        /// other names) and any folder name containing "attendees" add the meeting-invitation
         /// mode, which defaults to SendToNone. "contacts" and "tasks" add nothing. Every other
         /// folder adds SaveOnly.
         /// </summary>
@@ -322,9 +322,9 @@ namespace ceo190K {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
             string invitations = (AL.fM(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
-            if (folderName.Equals("calendar") || folderName.ToLower().Contains("attendees")) {
+            if (AL.tS(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
-            } else if (!folderName.Equals("contacts") && !folderName.Equals("tasks")) {
+            } else if (!AL.tS(folderName, "contacts") && !AL.tS(folderName, "tasks")) {
                 attributes += disposition;
             }
 
