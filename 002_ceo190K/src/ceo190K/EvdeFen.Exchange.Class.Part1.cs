@@ -20,7 +20,7 @@ namespace ceo190K {
             // "Exchange2013_SP1", and any other platform value goes into RequestServerVersion
             // unchanged.
             string platform = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
-            // The attributes depend on the exact folder name, so this runs before the folder name
+            // The attributes depend on the folder name, so this runs before the folder name
             // is validated.
             string deleteAttributes = BuildDeleteAttributes(folderName, deleteType);
             string impersonationHeader = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
@@ -90,8 +90,8 @@ namespace ceo190K {
         }
         /// <summary>
         /// Builds the DeleteItem attributes: DeleteType always, SendMeetingCancellations only for
-        /// "calendar", and AffectedTaskOccurrences only for "tasks". The comparisons are
-        /// case-sensitive, so "Calendar" gets neither attribute.
+        /// "calendar", and AffectedTaskOccurrences only for "tasks". The comparisons ignore
+        /// case, so "Calendar" is treated like "calendar".
         /// </summary>
         private string BuildDeleteAttributes(string folderName, string deleteType) {
             string attributes = "DeleteType=\"" + System.Security.SecurityElement.Escape(deleteType) + "\"";
@@ -101,9 +101,9 @@ namespace ceo190K {
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";
-            if (folderName.Equals("calendar")) {
+            if (folderName.Equals("calendar", System.StringComparison.OrdinalIgnoreCase)) {
                 attributes += cancellations;
-            } else if (folderName.Equals("tasks")) {
+            } else if (folderName.Equals("tasks", System.StringComparison.OrdinalIgnoreCase)) {
                 attributes += taskOccurrences;
             }
             return attributes;
