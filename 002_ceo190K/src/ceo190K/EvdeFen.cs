@@ -376,9 +376,8 @@ namespace ceo190K
 			}
 			else
 			{
-				// Positions are read up to this list's length from both lists, so the other list
-				// must have at least as many elements.
-				for (int i = 0; i < this.f(); i++)
+				// Positions are read from both lists up to the shorter list's length.
+				for (int i = 0; i < this.f() && i < other.bc(); i++)
 				{
 					Idr idr = this.FP(i);
 					Idr y = other.FP(i);
