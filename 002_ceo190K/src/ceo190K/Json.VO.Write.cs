@@ -262,6 +262,7 @@ namespace ceo190K
 				}
 				current = null;
 			} catch (bA ex) {
+				current = null;
 				// Path errors are rethrown as Ab, with the message from the inner error.
 				throw new Ab("Error adding XPath: " + ex.r());
 			}
