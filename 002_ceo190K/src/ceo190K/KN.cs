@@ -2414,6 +2414,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception)
 				{
+					break;
 				}
 			}
 			bool result = supported;
