@@ -14,7 +14,7 @@ this.parameters = parameters;
 this.name = name; this.retryCount = 0; this.reconnectCount = 0; maxRetries = 1;
 }
 public void yc(tA context) {
-bool succeeded = false; FX.pU request = (FX.pU)context.yP(); while (this.retryCount < maxRetries) {
+bool succeeded = false; FX.pU request = (FX.pU)context.yP(); this.retryCount = 0; lastError = null; while (this.retryCount < maxRetries) {
 AW error = null; try {
 Execute(request); this.retryCount = 0; retryDelay = Ob.Q(k); succeeded = true; break;
 }
@@ -23,7 +23,7 @@ bool exhausted = this.reconnectCount >= 1;
 if (exhausted) { throw new bA("CoreException", ex.j(), ex); }
 // Only one reconnect is allowed per instance; after reconnecting, the request runs again
 // immediately, and a second bu is wrapped in bA.
-HA reconnect = new HA(k, null); reconnect.A(HI.P); Execute(request); this.reconnectCount++; continue;
+HA reconnect = new HA(k, null); reconnect.A(HI.P); this.reconnectCount++; continue;
 }
 catch (AW ex) {
 error = ex;
