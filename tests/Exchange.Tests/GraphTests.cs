@@ -58,6 +58,15 @@ namespace Exchange.Tests {
 		}
 
 		[Fact]
+		public void ALikeWithAnApostropheSendsTheQuoteDoubled() {
+			using (LocalGraph graph = new LocalGraph(request => request.Contains("$metadata") ? new[] { "application/xml", Metadata } : new[] { "application/json", NextEvents })) {
+				Rows(Open(graph.Url), "SELECT id, subject FROM Events WHERE subject LIKE 'O''Neil%'");
+
+				Assert.Equal("GET me/events?$select=id,subject&$filter=startswith(subject, 'O''Neil')", graph.Requests[1]);
+			}
+		}
+
+		[Fact]
 		public void GroupByDistinctAndAJoinOfEventsAndCalendarsRunInMemory() {
 			string metadata = Metadata.Replace("<Property Name=\"isAllDay\" Type=\"Edm.Boolean\" />", "<Property Name=\"reminderMinutesBeforeStart\" Type=\"Edm.Int32\" /><Property Name=\"calendarId\" Type=\"Edm.String\" />")
 				.Replace("<EntityContainer", "<EntityType Name=\"calendar\"><Key><PropertyRef Name=\"id\" /></Key><Property Name=\"id\" Type=\"Edm.String\" Nullable=\"false\" /><Property Name=\"name\" Type=\"Edm.String\" /></EntityType><EntityContainer");

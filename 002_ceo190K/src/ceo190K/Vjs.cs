@@ -706,7 +706,7 @@ namespace ceo190K
             {
                 ItP key = new ItP();
                 j((SqlFormulaColumn)spec.GetExpr(), key);
-                if (aliases.ContainsKey(key.ToString()))
+                if (aliases != null && aliases.ContainsKey(key.ToString()))
                 {
                     orderBy = aliases.E(key.ToString());
                 }
@@ -1422,7 +1422,7 @@ namespace ceo190K
         private string BuildLikeFilter(string column, string pattern)
         {
             string result = "";
-            string value = pattern;
+            string value = pattern.Replace("'", "''");
             if (value.StartsWith("%") && ItW.V(value, 1).EndsWith("%"))
             {
                 value = ItW.V(value, 1, value.Length - 1);
