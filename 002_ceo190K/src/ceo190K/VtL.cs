@@ -79,9 +79,9 @@ namespace ceo190K {
                     }
                 }
             }
-            // Only the values "Entity" and "Singelton" count here. kind is otherwise set to
-            // "Singleton", which does not match the second string.
-            bool isEntity = kind.Equals("Entity") || kind.Equals("Singelton");
+            // Only the values "Entity" and "Singleton" count here. kind is otherwise set to
+            // "Singleton" for a single entity, which matches the second string.
+            bool isEntity = kind.Equals("Entity") || kind.Equals("Singleton");
             // Query options survive only for a collection, for a navigation whose parent is a
             // collection or has been filtered, or for a filtered parent that is not a single
             // entity. Any other case clears ordering, top, skip and client paging.
@@ -258,7 +258,7 @@ namespace ceo190K {
                 w.yh("count", countMode);
             }
             if (!AL.fM(h.nU("QueryOptions")))
-                w.yh("customqueryoptions", w.nX("QueryOptions"));
+                w.yh("customqueryoptions", h.nU("QueryOptions"));
             if (!hasUrl && !AL.fM(v)) {
                 w.yh("tablehref", v);
                 w.yh("url", ddr);
