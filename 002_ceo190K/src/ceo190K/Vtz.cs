@@ -53,7 +53,7 @@ namespace ceo190K {
 
                 if (allowResourceUrl) {
                     w.yh("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
-                    isResourceUrl = AL.tH(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
+                    isResourceUrl = tableInfo != null && AL.tH(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
                     if (isResourceUrl) {
                         w.yh("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
                     } else {
@@ -710,6 +710,7 @@ namespace ceo190K {
                         column.dge = Describe("An optional custom filter that can be used instead of the one generated from the Query. Only used when selecting data.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
+                        usedColumnNames.Add("filter");
                         WriteColumn(column);
                     }
 
@@ -718,6 +719,7 @@ namespace ceo190K {
                         column.dge = Describe("A direct URL to get data from. Overrides all other inputs and gets data from this URL during a SELECT.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
+                        usedColumnNames.Add("directurl");
                         WriteColumn(column);
                     }
 
@@ -726,6 +728,7 @@ namespace ceo190K {
                         column.dge = Describe("The http method to use when executing this request. It is an override for unique circumstances and should not normally need to be set.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
+                        usedColumnNames.Add("httpmethod");
                         WriteColumn(column);
                     }
 
@@ -734,6 +737,7 @@ namespace ceo190K {
                         column.dge = Describe("The type of url being submitted when specifying the directurl. In general this should never be specified.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
+                        usedColumnNames.Add("urltype");
                         WriteColumn(column);
                     }
                 }
