@@ -46,7 +46,7 @@ namespace ceo190K {
 			string template = "<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateFolder {1} >\r\n      <ParentFolderId>\r\n{2}      </ParentFolderId>\r\n      <Folders>\r\n        {3}\r\n      </Folders>\r\n    </CreateFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
 			string[] values = new string[ 5 ] {
 				serverVersion,
-				this.GetDispositionAttribute( parentFolderName ),
+				"",
 				parentFolderXml,
 				foldersXml,
 				impersonationHeader
