@@ -139,9 +139,8 @@ namespace ceo190K {
 						// markup text.
 						p = !(feedState == 0);
 						if (!p) {
-							// The whole array is appended, not just offset and length, so a partly
-							// filled buffer adds stale characters.
-							contentBuffer.lq(new string(buffer));
+							// Only the characters between offset and offset + length are appended.
+							contentBuffer.lq(new string(buffer, offset, length));
 							xmlParser.Q(buffer, offset, length);
 						} else {
 							// Before a root is seen the chunk is parsed first; it is buffered only
@@ -151,7 +150,7 @@ namespace ceo190K {
 								xmlParser.Q(buffer, offset, length);
 								p = feedState == -1;
 								if (!p) {
-									contentBuffer.lq(new string(buffer));
+									contentBuffer.lq(new string(buffer, offset, length));
 								}
 							}
 						}
@@ -176,7 +175,7 @@ namespace ceo190K {
 			string p = "";
 			// Trims anything after the first "</entry>"; the 8 is the length of that tag, so it
 			// stays in the result.
-			bool ax = contentBuffer.T() <= contentBuffer.D("</entry>") + 8;
+			bool ax = contentBuffer.D("</entry>") == -1 || contentBuffer.T() <= contentBuffer.D("</entry>") + 8;
 			if (!ax) {
 				contentBuffer.E(contentBuffer.D("</entry>") + 8);
 			}
