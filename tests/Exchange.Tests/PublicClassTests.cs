@@ -134,10 +134,10 @@ namespace Exchange.Tests {
 				Func<string, string> ids = where => string.Join(",", Rows(Execute(ews.Url, "SELECT ItemId FROM [Calendar] WHERE " + where)));
 				Assert.Equal("A2,A4", ids("ItemId IN ('A2', 'A4')"));
 				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId IN ('A2', 'A4')").GetRowsAffected());
-				Assert.Equal("A1,A3", ids("Subject = 'Lunch' OR IsRecurring = true"));
+				Assert.Equal("A3,A5", ids("Subject = 'Lunch' OR IsRecurring = true"));
 				Assert.Equal(2, Execute(ews.Url, "DELETE FROM [Calendar] WHERE Subject = 'Lunch' OR IsRecurring = true").GetRowsAffected());
-				Assert.Equal("A5", string.Join(",", items.Select(i => i.Element(i.Name.Namespace + "ItemId").Attribute("Id").Value)));
-				Assert.Equal(1, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = 'A5' AND ItemChangeKey = 'K9'").GetRowsAffected());
+				Assert.Equal("A1", string.Join(",", items.Select(i => i.Element(i.Name.Namespace + "ItemId").Attribute("Id").Value)));
+				Assert.Equal(1, Execute(ews.Url, "DELETE FROM [Calendar] WHERE ItemId = 'A1' AND ItemChangeKey = 'K9'").GetRowsAffected());
 				Assert.Contains("ChangeKey=\"K9\"", ews.LastRequest);
 			}
 		}

@@ -287,7 +287,7 @@ internal class gIC:gIA, IW,HV{
 		
     // Nothing is requested when the previous pass finished, the limit is reached, or the computed
     // page size is zero.
-    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || pageSize==0){
+    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.fM(y.GetConnectionProperty("pagesize"))))){
       return;
     }
     
@@ -364,14 +364,14 @@ internal class gIC:gIA, IW,HV{
   }
   
 	/// <summary>
-	/// If the type element is missing or is not RecurringMaster, the value is replaced with the
-	/// fixed recurring value "true"; otherwise the value passed in is kept.
+	/// If the type element is RecurringMaster, the value is replaced with the fixed recurring
+	/// value "true"; otherwise the value passed in is kept.
 	/// </summary>
 	private string ResolveRecurringValue(int index,IKq response,string prefix,string value){
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
 		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
-	 	if(AL.fM(typeValue) || !ItW.I(typeValue,recurringMasterValues[index])){
+	 	if(!AL.fM(typeValue) && ItW.I(typeValue,recurringMasterValues[index])){
 		 	result=recurringValues[index];
 		}
 		return result;
