@@ -175,9 +175,9 @@ namespace ceo190K
          a.yh("fielduri#", "folder:DisplayName");
             a.yh("fielduri#", "folder:FolderId");
 
-            // The display name is placed into the filter constant as it is, so quotes or markup in
-            // the name become part of the request XML.
-            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + a.nX("folderdisplayname") + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+            // The display name is XML-escaped before it is placed into the filter constant, so quotes
+            // or markup in the name stay part of the value.
+            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.nX("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
             IrX[] processXRes = mirorelBox.Ug(new ggb(), a);
 
