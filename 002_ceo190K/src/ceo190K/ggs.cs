@@ -114,6 +114,9 @@ namespace ceo190K  {
 						// Don't overwrite attachments when Overwrite false and file already exists
 						if (!overwrite && AL.Mf(folder + fileName)) {
 							int dot = fileName.LastIndexOf(".");
+							if (dot < 0) {
+								dot = fileName.Length;
+							}
 							string baseName = ItW.V(fileName, 0, dot);
 							string extension = ItW.V(fileName, dot);
 							int counter = 1;
