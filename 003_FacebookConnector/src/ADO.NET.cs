@@ -280,6 +280,7 @@ return
 
    public string[] GetTableNames()
    {
+     lock(syncRoot){
      ColumnList<string> names=new ColumnList<string>();
      KeyEnumerator keys=entries.i();
      string name=null;
@@ -288,12 +289,13 @@ return
 		name = ((string)keys.Fm() );
 		names.Add(name);
 	}
-     return names.A(typeof(System.String));
+     return names.A(typeof(System.String));}
    }
   
    public CacheEntryTimestamp GetTable(string a) {
+    lock(syncRoot){
     return
-    entries.t(a.ToLower());
+    entries.t(a.ToLower());}
    }
 
    public CommandResult Fetch(CommandContext a) {
@@ -483,7 +485,7 @@ entries.k(y.ToLower());}if(entries.y()==0) {
 
      // This check uses the lifetime stored with the entry, not the lifetime in the current
      // connection setting.
-     if (entry.IsExpired()) {
+     if (entry != null && entry.IsExpired()) {
 
       cache.DropTable(name);}}}public void Stop() {
 
