@@ -797,7 +797,9 @@ internal class CacheManager
 			parameterOrder,
 			5);
 
-		return m_connectionProps.kk();
+		bool cached						= m_connectionProps.kk();
+		m_connectionProps.L();
+		return cached;
 	}
 
 	private int UpdateCachedRow(CacheCommand oUpdate) {
