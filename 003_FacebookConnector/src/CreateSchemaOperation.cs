@@ -17,7 +17,7 @@ namespace FacebookConnector
             String info = "<mirorel:info title=\"CreateSchema\" desc=\"Creates a schema file for the specified table.\">";
 info     += "\r\n  <input name=\"TableName\"       desc=\"The name of the table.\" required=\"True\"/>";
 info     += "\r\n  <input name=\"FileName\"        desc=\"The full file path and name of the schema to generate.\" required=\"True\"/>";
-info     += "\r\n  <input name=\"SimplifyNames\"   desc=\"Whether to output simple names for columns or not. Default is to simplify.\">";
+info     += "\r\n  <input name=\"SimplifyNames\"   desc=\"Whether to output simple names for columns or not. Default is to simplify.\"/>";
 info     += "\r\n  <input name=\"GetOp\"           desc=\"The name of the op used for executing a get.\"/>";
 info     += "\r\n  <input name=\"PostOp\"          desc=\"The name of the op used for executing an insert.\"/>";
 info     += "\r\n  <input name=\"MergeOp\"         desc=\"The name of the op used for executing an update.\"/>";
