@@ -73,7 +73,10 @@ namespace FacebookConnector
             batchParameters.Clear();
             // batchManager may still be null here if ExecuteBatch has not yet run in this batching
             // session.
-            batchManager.ClearBatch();
+            if(batchManager != null)
+            {
+                batchManager.ClearBatch();
+            }
         }
         /// <summary>
         /// The batch manager is created lazily from the first queued command's parsed statement.
@@ -1284,11 +1287,11 @@ namespace FacebookConnector
         internal void SetValue(object value)
         {
             bool flag;
-            // A size of -1 means unlimited. Any other size truncates a byte array to that size
+            // A size of -1 or 0 means unlimited. Any other size truncates a byte array to that size
             // when it is longer, and a shorter array is left at its own length. For example, size
             // 4 with a 10-byte array keeps the first 4 bytes, and size 4 with a 2-byte array stays
             // 2 bytes.
-            flag = this.size == -1;
+            flag = this.size == -1 || this.size == 0;
             if(!flag)
             {
                 flag = value == null || !(value is System.Byte[]);
