@@ -288,7 +288,7 @@ namespace FacebookConnector
 
             // "*" in IgnoreTypes maps every type to string. A null field type that does not match
             // still falls through to the null check and becomes string.
-            if (ignoreList.H() > 0 && (ignoreList.Contains("*") || ignoreList.Contains(fieldType.ToLower()))) {
+            if (ignoreList.H() > 0 && (ignoreList.Contains("*") || (fieldType != null && ignoreList.Contains(fieldType.ToLower())))) {
 
                 /* fallback the converting ignoring types to string type */
                 resolvedType = "string";
