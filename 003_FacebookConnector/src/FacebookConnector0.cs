@@ -756,13 +756,11 @@ namespace System.Data.CData.Facebook {
           // Split the commands
           statements = FacebookConnector.CacheQuery.h(commandText, FacebookConnector.OperationRegistry.DefaultConnection.j("PreserveNameHierarchy"));
         } 
-        catch (Exception ex) 
+        catch (Exception) 
         {
-          // A parse failure is rethrown only when the connection's w() check returns true;
-          // otherwise it is swallowed and statements stays null, so the reader is built with null
-          // statements and the parse is retried on the next execution.
-          if (providerfacebookv3Connection.w())
-            throw ex;
+          // A parse failure is always rethrown, so statements stays null and the parse is retried
+          // on the next execution.
+          throw;
         }
       }
     }
