@@ -330,12 +330,12 @@ namespace FacebookConnector
                                 if (flag) {
                                     text3 = "not_in";
                                 } else {
-                                    // A LIKE is renamed "not_like" at this point. Further down it
-                                    // becomes either not_contains or like with its wildcards
+                                    // A LIKE is renamed "like" at this point. Further down it
+                                    // becomes ends_with, starts_with or contains with its wildcards
                                     // removed.
                                     flag = (@operator == EvdeFen.Sql.ComparisonType.LIKE);
                                     if (flag) {
-                                        text3 = "not_like";
+                                        text3 = "like";
                                     } else {
                                         bool supportedOperator = @operator == EvdeFen.Sql.ComparisonType.EQUAL || @operator == EvdeFen.Sql.ComparisonType.NOT_EQUAL || @operator == EvdeFen.Sql.ComparisonType.SMALLER || @operator == EvdeFen.Sql.ComparisonType.SMALLER_EQUAL || @operator == EvdeFen.Sql.ComparisonType.BIGGER || @operator == EvdeFen.Sql.ComparisonType.BIGGER_EQUAL || @operator == EvdeFen.Sql.ComparisonType.IN || @operator == EvdeFen.Sql.ComparisonType.LIKE;
                                         flag = !supportedOperator;

@@ -178,6 +178,19 @@ namespace Facebook.Tests
         }
 
         [Fact]
+        public void ALikePatternOnAFilterableColumnIsSentAsItsMatch()
+        {
+            // A text column whose filters take LIKE: 'Exam%' is sent as starts_with Exam.
+            SharePointProvider.RequestParameters extra = new SharePointProvider.RequestParameters();
+            extra.Add("other:supportedfilters", "LIKE");
+            ColumnMetadata columns = new ColumnMetadata(new[] { new EvdeFen.Sql.ColumnInfo(0, "Name", null, null, "Pages", null, "Name", null, 12, 255, 0, 0, "string", false, false, false, true, false, false, false, "", "", extra) });
+            SqlStatement statement = SqlParser.Parse("SELECT * FROM Pages WHERE Name LIKE 'Exam%'").GetStatement();
+            CountingMap<string, string> where = new FacebookFilterBuilder().BuildFilters(statement, new QueryParameterCollection(), columns, false);
+            Assert.Equal("Exam", where.H("name[starts_with]"));
+            Assert.False(where.ContainsKey("name[not_contains]"));
+        }
+
+        [Fact]
         public void APageTheAccountManagesTakesItsPageToken()
         {
             // Before each request the pages the account manages are read, following paging.next
