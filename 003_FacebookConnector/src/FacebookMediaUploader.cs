@@ -627,7 +627,7 @@ namespace FacebookConnector
 
 				var st = StringHelper.V(value, 8);
 
-				if (st.StartsWith("667479704D534E56") || st.StartsWith("6D6F6F76") || value.StartsWith("3026B2758E66CF11A6D900AA0062CE6C"))
+				if (st.StartsWith("667479704D534E56") || st.StartsWith("6674797069736F6D") || st.StartsWith("667479706D703431") || st.StartsWith("667479706D703432") || st.StartsWith("6D6F6F76") || value.StartsWith("3026B2758E66CF11A6D900AA0062CE6C"))
 
 				{
 
