@@ -1815,6 +1815,7 @@ namespace FacebookConnector {
 					dataAccess = dataAccess.GetNext();
 				}
 				catch (Exception) {
+					dataAccess = null;
 				}
 			}
 			return result;
