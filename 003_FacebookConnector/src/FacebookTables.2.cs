@@ -29,7 +29,7 @@ namespace FacebookConnector
             if (!String.IsNullOrEmpty(erCode))
             {
                 String key = erCode.ToUpper();
-                if (map.ContainsKey(key))
+                if (map != null && map.ContainsKey(key))
                 {
                     msg = map.t(key);
                 }
