@@ -1057,13 +1057,14 @@ namespace FacebookConnector
                 this.bytesTransferred += (long) count;
                 if (this.StreamMode == 1)
                 {
-                  // Here bytesTransferred already includes this block. With a limit of 100 and 110
-                  // bytes counted after a 20-byte block, the Min call gives a negative count and
-                  // nothing is stored.
+                  // Here bytesTransferred already includes this block, so the block is taken off
+                  // first. With a limit of 100 and 110 bytes counted after a 20-byte block, 10 bytes
+                  // are stored.
+                  int stored = count;
                   if (this.transferredDataLimit > 0L)
-                    count = Math.Min(count, (int) (this.transferredDataLimit - this.bytesTransferred));
-                  if (count > 0)
-                    this.responseBody.E(buffer, 0, count);
+                    stored = Math.Min(count, (int) (this.transferredDataLimit - (this.bytesTransferred - (long) count)));
+                  if (stored > 0)
+                    this.responseBody.E(buffer, 0, stored);
                   this.RaiseTransfer(1, this.bytesTransferred, TextHelper.x(buffer, 0, count));
                 }
                 else if (this.StreamMode == 2)
