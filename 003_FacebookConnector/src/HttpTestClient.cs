@@ -600,6 +600,7 @@ namespace FacebookConnector
 					offset = postData.Length;
 					postData = this.ResizeBuffer(postData, postData.Length + fields.Length);
 					this.CopyBytes(fields, postData, offset);
+					postData = this.CloseBoundary(postData);
 
 					httpClient.mg(postData);
 				} else {
@@ -650,6 +651,7 @@ namespace FacebookConnector
 					postData = this.ResizeBuffer(postData, postData.Length + this.body.Length);
 					this.CopyBytes(this.body, postData ,offset);
 				}
+				postData = this.CloseBoundary(postData);
 								
 				httpClient.mg(postData);
 			}
@@ -1066,6 +1068,18 @@ namespace FacebookConnector
 			for(int i = 0; i < copyto; i++) {
 				t[start + i] = b[i];
 			}
+		}
+
+		/// <summary>
+		/// Turns the final boundary line, which ends in LF, into the closing marker "--" plus LF.
+		/// </summary>
+		private byte[] CloseBoundary(byte[] data) {
+			int end = data.Length - 1;
+			data = this.ResizeBuffer(data, data.Length + 2);
+			data[end] = 45;
+			data[end + 1] = 45;
+			data[end + 2] = 10;
+			return data;
 		}
 
 		public string GetBanner() {
