@@ -549,6 +549,7 @@ namespace FacebookConnector
         case InsightType.APP_NOTIFICATION_SPAM_RATE:
         case InsightType.APP_NOTIFICATION_SPAM_REPORTS:
         case InsightType.APP_NOTIFICATION_TOTAL_ACCEPTS:
+        case InsightType.APP_NOTIFICATION_UNHIDES:
         case InsightType.LOGIN_DIALOG_ADDITIONAL_PERMISSION_GRANTS:
         case InsightType.LOGIN_DIALOG_ADDITIONAL_PERMISSION_REQUESTS:
         case InsightType.LOGIN_DIALOG_INITIAL_PERMISSION_GRANTS:
