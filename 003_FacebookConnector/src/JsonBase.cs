@@ -185,7 +185,7 @@ namespace FacebookConnector {
 					if (StringHelper.DV(index.ToString()) || index.ToString().ToLower().Equals("i")) {
 						result.Fg("[").Fg(index.ToString()).Fg("]");
 					} else {
-						result.Fg(index.ToString());
+						result.Fg("/").Fg(index.ToString().Trim('\'', '"'));
 					}
 					index.X(0);
 				} else if (inIndex) {
