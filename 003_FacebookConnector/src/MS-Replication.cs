@@ -394,7 +394,7 @@ namespace FacebookConnector
 			limit = FacebookDate.W();
 			// GETDELETED never looks back more than 28 days. An older sync point is clamped to now
 			// minus 28, while more recent points are used as given.
-			limit.X(-28);
+			limit.X(-28 * 24 * 60);
 			if (from.SY(limit) < 0)
 			{
 				from = limit;
@@ -794,9 +794,8 @@ namespace FacebookConnector
 
 			bool formatDates;
 			formatDates = false;
-			// OleDb gets dates as text in this month-first pattern. "hh" is a 12-hour clock with
-			// no AM/PM marker.
-			string dateFormat = "MM/dd/yyyy hh:mm:ss";
+			// OleDb gets dates as text in this month-first pattern. "HH" is a 24-hour clock.
+			string dateFormat = "MM/dd/yyyy HH:mm:ss";
 			bool isOleDb;
 			isOleDb = dialect.ResolveProviderName().Equals("System.Data.OleDb");
 			if (isOleDb)
