@@ -385,9 +385,9 @@ namespace FacebookConnector {
             indexCounts.k(indexName, count);
 
             TokenRequest properties = new TokenRequest();
-            // The ++count here passes the stored count plus one, so the first column of an index
-            // gets 2 and the second gets 3.
-            indexes.Add(new IndexInfo(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), Table, indexName, columnName, isUnique, isKey, indexType, "A", ++count, properties));
+            // The stored count is passed as the column's position, so the first column of an index
+            // gets 1 and the second gets 2.
+            indexes.Add(new IndexInfo(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), Table, indexName, columnName, isUnique, isKey, indexType, "A", count, properties));
           }
         }
       } else {
@@ -782,8 +782,8 @@ namespace FacebookConnector {
         }
 
         string columnName = row.wf("ColumnName");
-        // This upper-cased name is replaced again below whenever the row has ColumnName, so
-        // upper-casing lasts only when ColumnName is null.
+        // This upper-cased name is kept below; the row's ColumnName is reapplied only when
+        // upper-casing is off.
         if(upperCase) {
           if(columnName != null) {
             columnName = columnName.ToUpper();
@@ -807,7 +807,7 @@ namespace FacebookConnector {
         if(row.wf("TableName") != null) {
           Table = row.wf("TableName");
         }
-        if (row.wf("ColumnName") != null) {
+        if (!upperCase && row.wf("ColumnName") != null) {
           columnName = row.wf("ColumnName");
         }
 
