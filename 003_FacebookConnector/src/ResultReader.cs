@@ -845,7 +845,7 @@ namespace FacebookConnector
 
         public override int FieldCount()
         {
-            int result = rows.Count;
+            int result = descriptors.Length;
             return result;
         }
     }
