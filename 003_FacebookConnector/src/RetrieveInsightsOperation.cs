@@ -33,8 +33,8 @@ namespace FacebookConnector{internal class RetrieveInsightsOperation: RecordPage
  /// App insights need the caller's own client id and secret, checked only when IsApp is true.
  /// </summary>
  private void ValidateAppCredentials(ActionContext engine,ColumnInfo resource){if(!StringHelper.Df(engine.Bm("IsApp")) && 
- StringHelper.Dh(engine.Bm("IsApp"),false) && (StringHelper.Df("client_id")
- || StringHelper.Df("client_secret")))
+ StringHelper.Dh(engine.Bm("IsApp"),false) && (StringHelper.Df(resource.FP("OAuthClientId"))
+ || StringHelper.Df(resource.FP("OAuthClientSecret"))))
  {throw ErrorMessages.CreateError("RetrieveInsightsException",
  "You must be using your own Facebook App to create and retrieve App Insights. Specify the OAuthClientId and OAuthClientSecret connection properties.");}
  }private int DetermineQueryType(ColumnInfo resource,ActionContext engine){string table=resource.FP
