@@ -32,5 +32,14 @@ namespace Facebook.Tests
                 Assert.Empty(server.Requests);
             }
         }
+
+        [Fact]
+        public void TextsThatDifferOnlyInTheCaseOfALiteralAreParsedApart()
+        {
+            FacebookCommand cmd = new FacebookCommand();
+            cmd.GetSqlParser("SELECT * FROM Pages WHERE Name = 'Example'");
+            EvdeFen.Sql.SqlCriteria criteria = (EvdeFen.Sql.SqlCriteria)cmd.GetSqlParser("SELECT * FROM Pages WHERE Name = 'example'").GetStatement().GetCriteria();
+            Assert.Equal("example", criteria.GetRight().Evaluate().GetValueAsString(""));
+        }
     }
 }

@@ -369,9 +369,9 @@ namespace System.Data.CData.Facebook {
 		
         private SqlParserCache<String, global::EvdeFen.Sql.SqlParser> _sqlParsers;
 		internal override global::EvdeFen.Sql.SqlParser GetSqlParser(String commandText) {
-			// The cache key is lower-cased, so texts that differ only in case share one parse. The
-			// parse result itself comes from the first spelling seen.
-			String cacheKey = commandText.ToLower();
+			// The cache key is the exact command text, so texts that differ only in case are
+			// parsed separately.
+			String cacheKey = commandText;
 			
 			if (_sqlParsers.ContainsKey(cacheKey)) {
 				return _sqlParsers.Get(cacheKey);
