@@ -34,6 +34,20 @@ namespace Facebook.Tests
         }
 
         [Fact]
+        public void ANewConnectionStringReplacesTheOneReadBefore()
+        {
+            // The string is read once (its builder is cached), then replaced: the open session
+            // takes the settings of the new string.
+            using (FacebookConnection conn = new FacebookConnection("OAuthAccessToken=old-token"))
+            {
+                Assert.Contains("old-token", conn.ConnectionString);
+                conn.ConnectionString = "OAuthAccessToken=new-token";
+                conn.Open();
+                Assert.Equal("new-token", conn.DataConnection.GetConnectionProperty("OAuthAccessToken"));
+            }
+        }
+
+        [Fact]
         public void TextsThatDifferOnlyInTheCaseOfALiteralAreParsedApart()
         {
             FacebookCommand cmd = new FacebookCommand();

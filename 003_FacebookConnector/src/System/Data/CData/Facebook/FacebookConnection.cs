@@ -253,10 +253,11 @@ namespace System.Data.CData.Facebook {
         return builder.ConnectionString;
       }
       set {
-        // The session is dropped before the new string is stored. Note that a connString already
-        // cached by ConnString is left as is.
+        // The session is dropped before the new string is stored, and the cached connString is
+        // cleared so ConnString parses the new string.
         ResetSession();
         connectionStringValue = value;
+        connString = null;
       }
     }
 
@@ -596,13 +597,13 @@ namespace System.Data.CData.Facebook {
     /// <para>Calling <b>SetSchemaDefinition</b> sets schema definition (ISchemaDefinition interface).</para>
     /// </remarks>
     public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
-      // A null definition clears the schema source. The session must already exist, or this
-      // throws.
+      // A null definition clears the schema source. DataConnection creates the session when
+      // there is none yet.
       if (schemaDefinition == null) {
-        session.SetSchemaSource(null);
+        DataConnection.SetSchemaSource(null);
         return;
       }
-      session.SetSchemaSource(new SchemaDefinitionAdapter(schemaDefinition));
+      DataConnection.SetSchemaSource(new SchemaDefinitionAdapter(schemaDefinition));
     }
 #pragma warning restore 1591
 
