@@ -1587,10 +1587,10 @@ namespace System.Data.CData.Facebook {
         return true;
       }
     
-      // List.Contains compares case-sensitively, and the list holds lowercase names. Only keys
-      // that are already lowercase after whitespace removal match here. When validation is off,
+      // List.Contains compares case-sensitively, and the list holds lowercase names, so the key
+      // is lowercased before the check. When validation is off,
       // any remaining key is accepted.
-      if (this.ProviderUndocumentedPropertyList.Contains(key) || !this.validateConnectionProperties) {
+      if (this.ProviderUndocumentedPropertyList.Contains(key.ToLower()) || !this.validateConnectionProperties) {
         // The value is stored under the whitespace-stripped key. Only the dictionary is updated
         // here, so it does not appear in the base string.
         this.UndocumentedProperties[key] = Convert.ToString(value);
