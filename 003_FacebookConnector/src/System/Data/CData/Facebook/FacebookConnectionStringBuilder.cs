@@ -1137,6 +1137,7 @@ namespace System.Data.CData.Facebook {
 
         /// <include file='..\Doc\DocComments.xml' path='docs/ConnectionStringBuilder/*' />
         public override void Clear() {
+            base.Clear();
             // These defaults must stay equal to each property's DefaultValue attribute and to the
             // values restored in Remove. If they drift apart, the property grid shows values as
             // changed or unchanged wrongly.
@@ -1773,9 +1774,7 @@ namespace System.Data.CData.Facebook {
                     value = null;
                 return true;
             } else if (key.StartsWith ("_persist_")) {
-                // Dictionary.Add throws if the key is already present, so looking up the same
-                // "_persist_" key twice raises an ArgumentException.
-                UndocumentedProperties.Add(key, Convert.ToString (value));
+                // A "_persist_" key reads as null; the builder stores none, so nothing is added here.
                 return true;
             } else
                 return false;
