@@ -58,6 +58,7 @@ namespace FacebookConnector
 				// With no paths the root "/" is the repeat element, so the whole document forms
 				// rows.
 				Leaves.Add("/");
+				PendingRepeat = true;
 			}
 			else
 			{
