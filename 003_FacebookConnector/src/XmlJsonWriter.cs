@@ -175,11 +175,6 @@ namespace FacebookConnector {
     /// </summary>
     private void FlushRows(bool keepLast) {
       bool buffered = OutputSink != null && batchSize > 0;
-      ApplyPendingValues();
-      TokenRequest indexes = BuildColumnIndexes();
-      if (buffered) {
-        BufferedNodes = new ResultList<IParameterBag>();
-      }
       object last = null;
       int total = RootLevels.d();
       // Nothing to hold back on an empty set, which also avoids reading index -1.
@@ -187,6 +182,17 @@ namespace FacebookConnector {
       if (keepLast) {
         last = RootLevels.O(RootLevels.d() - 1);
         total--;
+        // The held-back row receives pending values with the next batch, not this one.
+        if (batchSize > 0) {
+          ObjectList2 rows = new ObjectList2();
+          for (int row = 0; row < total; row++) rows.Add(RootLevels.O(row));
+          RootLevels = rows;
+        }
+      }
+      ApplyPendingValues();
+      TokenRequest indexes = BuildColumnIndexes();
+      if (buffered) {
+        BufferedNodes = new ResultList<IParameterBag>();
       }
       for (int row = 0; row < total; row++) {
         IParameterBag node;
@@ -445,7 +451,7 @@ namespace FacebookConnector {
             ArrayPathStarts.Clear();
             ArrayPathStarts.Add(nestedPath.W());
             nestedPath.Be("/").Be(PrefixEnabled ? CurrentPrefix + ":" : "").Be(localName);
-            TrackOccurrence(localName);
+            if (!indexPaths) TrackOccurrence(localName);
             if (nestedFormat == TYPE_XML) {
               if (primaryEmitter == null) {
                 primaryEmitter = new JsonEmitter();
@@ -674,6 +680,10 @@ namespace FacebookConnector {
                 } else if (nested.O(i) != null) {
                   object existing = merged.O(i);
                   if (existing is ObjectList2) {
+                    ObjectList2 copy = new ObjectList2();
+                    copy.S((ObjectList2)existing);
+                    merged.r(copy, i);
+                    existing = copy;
                     if (nested.O(i) is ObjectList2) {
                       ((ObjectList2)existing).S((ObjectList2)nested.O(i));
                     } else {
