@@ -53,7 +53,7 @@ namespace GoogleCalendarProvider
         }
         private void FlushField()
         {
-            this.sink.AddField(this.buffer.ToString());
+            this.sink.AddField(this.widths[this.column] == 0 ? null : this.buffer.ToString());
             this.buffer.D(0);
             this.column++;
         }
