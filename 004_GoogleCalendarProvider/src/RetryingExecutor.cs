@@ -59,7 +59,10 @@ namespace GoogleCalendarProvider
 						// Execute without retry or wrapping.
 						this.Dispatch(request);
 						this.reconnectCount++;
-						continue;
+						this.attemptCount = 0;
+						this.retryDelay = RetryPolicy.N(this.Logger);
+						flag = true;
+						break;
 					}
 					throw new ApiException("CoreException", ex2.w(), ex2);
 				}
@@ -97,6 +100,8 @@ namespace GoogleCalendarProvider
 			bool flag6 = !flag;
 			if (flag6)
 			{
+				this.attemptCount = 0;
+				this.retryDelay = RetryPolicy.N(this.Logger);
 				bool flag7 = this.lastException != null;
 				if (flag7)
 				{
