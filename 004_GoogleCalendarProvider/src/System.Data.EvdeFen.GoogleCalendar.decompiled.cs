@@ -6,10 +6,10 @@ namespace GoogleCalendarProvider
 {
 	/// <summary>
 	/// Wraps another IDataAccess. When recovery is set, each call that fails with an exception that
-	/// recovery.Q accepts is retried exactly once after a Disconnect and Connect. The retry is not
-	/// guarded, so a second failure reaches the caller. When recovery is null, calls pass straight
-	/// through. The relational calls return null when the inner layer is not an
-	/// IRelationalDataAccess.
+	/// recovery.Q accepts is retried exactly once after a Disconnect and Connect (CommitTransaction
+	/// reconnects but is not retried). The retry is not guarded, so a second failure reaches the
+	/// caller. When recovery is null, calls pass straight through. The relational calls return
+	/// null when the inner layer is not an IRelationalDataAccess.
 	/// </summary>
 	internal class RetryingDataAccess : IDataAccess, IRelationalDataAccess
 	{
@@ -459,11 +459,11 @@ namespace GoogleCalendarProvider
 					{
 						throw ex;
 					}
-					// The retry runs on a new connection, so any transaction state the old
-					// connection held is not carried over.
+					// The connection is renewed, but any transaction state the old connection
+					// held is not carried over, so the failure is passed to the caller.
 					this.inner.Disconnect();
 					this.inner.Connect();
-					this.inner.CommitTransaction();
+					throw ex;
 				}
 			}
 			else
@@ -662,7 +662,7 @@ namespace GoogleCalendarProvider
 					this.Items.Add(item);
 				}
 			}
-			// Cleared even when nothing was added. Add, Remove and SetAt do not clear it, so the
+			// Cleared even when nothing was added. Add and SetAt do not clear it, so the
 			// index can fall out of date after those calls.
 			this.indexByKey = null;
 		}
@@ -675,6 +675,7 @@ namespace GoogleCalendarProvider
 		public void Remove(tv t)
 		{
 			this.Items.Remove(t);
+			this.indexByKey = null;
 		}
 
 		public virtual string GetExtraInfo3(int index, string key)
