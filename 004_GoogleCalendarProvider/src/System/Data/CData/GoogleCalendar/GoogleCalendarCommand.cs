@@ -35,8 +35,8 @@ namespace System.Data.CData.GoogleCalendar {
     private NonQueryEventHandler _nonQueryEvent;
     private ReaderQueryEventHandler _readerQueryEvent;
     /// <summary>
-    /// Keyed by lower-cased command text, so commands that differ only in letter case share one
-    /// parsed result.
+    /// Keyed by the exact command text, so commands that differ only in letter case each keep
+    /// their own parsed result.
     /// </summary>
     private KeyedRows<string, global::EvdeFen.Sql.SqlParser> _sqlParsers;
 
@@ -510,9 +510,9 @@ namespace System.Data.CData.GoogleCalendar {
 
     internal override global::EvdeFen.Sql.SqlParser GetSqlParser(string commandText)
     {
-      // Lower-casing makes the cache ignore case. For example, "SELECT 1" and "select 1" return
-      // the same parser.
-      string key = commandText.ToLower();
+      // The cache is keyed by the exact text. For example, "SELECT 1" and "select 1" return
+      // separate parsers.
+      string key = commandText;
 
       if (_sqlParsers.ContainsKey(key))
       {
