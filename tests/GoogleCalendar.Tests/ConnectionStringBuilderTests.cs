@@ -24,6 +24,17 @@ namespace GoogleCalendar.Tests
             Assert.Equal("8080", again.ProxyPort);
         }
 
+        /// <summary>A new connection string replaces the old one: settings only the old one held are not written back.</summary>
+        [Fact]
+        public void ANewConnectionStringDropsTheSettingsOfTheOldOne()
+        {
+            GoogleCalendarConnectionStringBuilder builder = new GoogleCalendarConnectionStringBuilder("OAuth Access Token=abc;Timeout=30");
+
+            builder.ConnectionString = "OAuth Access Token=xyz";
+
+            Assert.DoesNotContain("timeout", builder.ConnectionString);
+        }
+
         [Fact]
         public void RejectsAnUnknownKeyword()
         {

@@ -942,6 +942,7 @@ namespace System.Data.CData.GoogleCalendar {
 	/// the three will disagree.
 	/// </summary>
 	public override void Clear() {
+		base.Clear();
 		_AutoCache = false;
 		_CacheConnection = "";
 		_CacheLocation = "%APPDATA%\\CData\\GoogleCalendar Data Provider";
@@ -1832,7 +1833,7 @@ namespace System.Data.CData.GoogleCalendar {
 			return true;
 		}
 		else if (key.StartsWith("_persist_")) {
-			UndocumentedProperties.Add(key, Convert.ToString(value));
+			UndocumentedProperties[key] = Convert.ToString(value);
 			return true;
 		}
 		else {
