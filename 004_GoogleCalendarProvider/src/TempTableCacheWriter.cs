@@ -74,14 +74,16 @@ namespace GoogleCalendarProvider {
             } finally {
                 // Drop failures are only logged so they never hide the original exception.
                 if (tempTable != null) {
-                    try {
-                        ColumnLookup.B(Session, tempTable);
+                    lock (Session.T()) {
+                        try {
+                            ColumnLookup.B(Session, tempTable);
 
-                        if (Logger != null)
-                            Logger.Log(SqlSession.aqo, "[Temporary Table Mode] ", "The temporary table {0} is deleted.", tempTable.GetFullName('[', ']'));
-                    } catch (Exception ex) {
-                        if (Logger != null)
-                            Logger.Log(SqlSession.aqn, "[Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}", tempTable.GetFullName('[', ']'), ConnectionStringUtil.On(ex));
+                            if (Logger != null)
+                                Logger.Log(SqlSession.aqo, "[Temporary Table Mode] ", "The temporary table {0} is deleted.", tempTable.GetFullName('[', ']'));
+                        } catch (Exception ex) {
+                            if (Logger != null)
+                                Logger.Log(SqlSession.aqn, "[Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}", tempTable.GetFullName('[', ']'), ConnectionStringUtil.On(ex));
+                        }
                     }
                 }
 
