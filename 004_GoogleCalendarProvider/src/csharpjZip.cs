@@ -390,6 +390,10 @@ namespace GoogleCalendarProvider
 
 			if (currentEntry.p() == true || !hasDescriptorMark)
 			{
+				if (hasDescriptorMark)
+				{
+					base.w.RewindToMark();
+				}
 				S(134695760); // EXT_SIG
 				S((int)currentEntry.D());
 
