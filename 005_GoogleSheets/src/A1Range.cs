@@ -127,7 +127,7 @@ namespace GoogleSheets {
         }
         /// <summary>
         /// Takes a 0-based index: 0 gives "A", 25 gives "Z", 26 gives "AA". The setters pass
-        /// 1-based numbers, so column 3 gives "D".
+        /// their 1-based numbers less one, so column 3 gives "C".
         /// </summary>
         public static string ToColumnLetters(Int32 index) {
             Int32 dividend = index + 1;
@@ -166,7 +166,7 @@ namespace GoogleSheets {
         }
         public void SetStartColumnIndex(Int32 newVal) {
             startColumnIndex = newVal;
-            startColumnLetters = ToColumnLetters(newVal);
+            startColumnLetters = ToColumnLetters(newVal - 1);
         }
         public void SetStartColumnLetters(string newVal) {
             startColumnLetters = newVal;
@@ -174,7 +174,7 @@ namespace GoogleSheets {
         }
         public void SetEndColumnIndex(Int32 newVal) {
             endColumnIndex = newVal;
-            endColumnLetters = ToColumnLetters(newVal);
+            endColumnLetters = ToColumnLetters(newVal - 1);
         }
         public void SetEndColumnLetters(string newVal) {
             endColumnLetters = newVal;
@@ -185,9 +185,11 @@ namespace GoogleSheets {
             // A row of 0 means no row was given and is left out, so whole-column ranges print as
             // "B:D".
             if (GetStartRowIndex() > 0) w.bH(GetStartRowIndex());
-            w.bH(":");
-            w.bH(this.GetEndColumnLetters());
-            if (GetEndRowIndex() > 0) w.bH(GetEndRowIndex());
+            if (this.GetEndColumnLetters() != null || GetEndRowIndex() > 0) {
+                w.bH(":");
+                w.bH(this.GetEndColumnLetters());
+                if (GetEndRowIndex() > 0) w.bH(GetEndRowIndex());
+            }
             return w.ToString();
         }
         private static char[] alphabet = {
