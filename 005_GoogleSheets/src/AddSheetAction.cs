@@ -43,8 +43,8 @@ namespace GoogleSheets {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
          }
          string sIndex = olEContext.HY("index");
-         if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) <= 0) {
-            throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "Index");
+         if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) < 0) {
+            throw new ApiException("500", "[{0}] parameter must be an integer greater than or equal to 0", "Index");
          }
          string sRowCount = olEContext.HY("rowCount");
          if (!ErrorContext.fY(sRowCount) && ErrorContext.YD(sRowCount, -1) <= 0) {

@@ -7,11 +7,38 @@ namespace GoogleSheets.Tests {
 	/// the proxy: each sends the batchUpdate request its inputs give.
 	/// </summary>
 	public class MendTestsA {
+		private const string Id = DriveTests.Id;
+
+		private static string Respond(string target) {
+			return target.StartsWith("/v4/spreadsheets/" + Id + ":batchUpdate") ? "{\"spreadsheetId\":\"" + Id + "\",\"replies\":[{}]}" : null;
+		}
+
+		/// <summary>Runs a sheet procedure on its inputs (name, value pairs), with the error paths the Sheets operations register, and gives the body it posted, without spaces.</summary>
+		private static string Posted(LocalSheetsServer server, IApiMethod action, params string[] inputs) {
+			JsonWriter settings = new JsonWriter();
+			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			settings.YT("ProxyServer", "127.0.0.1");
+			settings.YT("ProxyPort", server.Port.ToString());
+			settings.YT("SSLServerCert", server.Thumbprint);
+			for (int i = 0; i + 1 < inputs.Length; i += 2) settings.YT(inputs[i], inputs[i + 1]);
+			action.Execute(new RequestContext(settings));
+			Assert.Equal("POST /v4/spreadsheets/" + Id + ":batchUpdate", Assert.Single(server.Requests));
+			return server.Bodies[0].Replace(" ", "");
+		}
+
 		[Theory]
 		[InlineData("R1C3:R4C5", "C1:E4")]
 		[InlineData("B2", "B2")]
 		public void RowColumnAndSingleCellRangesBecomeA1Notation(string range, string expected) {
 			Assert.Equal(expected, new A1Range(range).ToA1Notation());
+		}
+
+		/// <summary>Index 0 puts the new sheet first.</summary>
+		[Fact]
+		public void AddSheetAtIndexZeroSendsIt() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Assert.Contains("\"index\":0", Posted(server, new AddSheetAction(), "SpreadsheetId", Id, "Title", "Front", "Index", "0"));
+			}
 		}
 	}
 }
