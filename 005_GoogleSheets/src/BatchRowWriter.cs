@@ -83,9 +83,10 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					// A failure is stored rather than thrown, and the current row is then not
+					// A failure is stored rather than thrown, and the current row is then
 					// replaced.
 					this.error = new ApiException("CSVHandler", ErrorContext.ar(ex));
+					this.currentRow = new StringList2<object>();
 				}
 			}
 		}
