@@ -157,7 +157,7 @@ namespace GoogleSheets {
     }
 
     public override int GetPrecedence() {
-      return left.GetPrecedence();
+      return operatorCode / 10;
     }
   }
 }
