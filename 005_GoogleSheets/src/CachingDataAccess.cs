@@ -30,9 +30,9 @@ namespace GoogleSheets
             // this stored value.
             cacheKey = getCacheSchemaKey();
 
-            // The shared map is static, so every access that can change it locks on the map
-            // instance.
-            lock (metadataSchemaCache)
+            // The shared map is static, so every access that can change it locks on one static
+            // lock object.
+            lock (metadataSchemaCacheLock)
             {
                 // An existing entry for this key is only touched here; a missing entry is created
                 // on first use by GetOrCreateEntry.
@@ -46,11 +46,11 @@ namespace GoogleSheets
 
         /// <summary>
         /// Replaces the shared map with an empty one, so every connection starts a new entry on its
-        /// next metadata call. The lock is taken on the map that is current before the swap.
+        /// next metadata call. The swap is made under the same lock object that guards the map.
         /// </summary>
         public static void ResetSharedEntries()
         {
-            lock (metadataSchemaCache)
+            lock (metadataSchemaCacheLock)
             {
                 metadataSchemaCache = new KeyIndexMap<string, MetadataCacheEntry>();
             }
@@ -70,7 +70,7 @@ namespace GoogleSheets
                 return metadata;
             }
 
-            lock (metadataSchemaCache)
+            lock (metadataSchemaCacheLock)
             {
                 if (metadataSchemaCache.ContainsKey(queryCacheSchemaKey))
                 {
@@ -468,7 +468,7 @@ namespace GoogleSheets
 
             TableInfo[] tables;
 
-            if (metadataSchema.W)
+            if (metadataSchema.W && types == null)
             {
                 MetadataCacheEntry databaseMetadataAccessLayerInstance = GetOrCreateEntry();
                 databaseMetadataAccessLayerInstance.F();
@@ -988,7 +988,7 @@ namespace GoogleSheets
         /// </summary>
         public void RefreshCacheEntry()
         {
-            lock (metadataSchemaCache)
+            lock (metadataSchemaCacheLock)
             {
                 if (metadataSchemaCache.ContainsKey(cacheKey))
                 {
@@ -1180,6 +1180,7 @@ namespace GoogleSheets
         /// connection that produces the same key.
         /// </summary>
         private static KeyIndexMap<string, MetadataCacheEntry> metadataSchemaCache = new KeyIndexMap<string, MetadataCacheEntry>();
+        private static readonly object metadataSchemaCacheLock = new object();
 
         private int cacheDuration;
         private IDataAccess next;
