@@ -181,7 +181,7 @@ namespace GoogleSheets {
     internal sealed class WebsiteType {
         /// <summary>
         /// Website types have no schema prefix; they match on their label only. HomePage's label is
-        /// "home-page", so the advertised "HOMEPAGE" does not match it and is treated as custom.
+        /// "home-page", and the advertised "HOMEPAGE", its label without the hyphen, also matches it.
         /// </summary>
         public static readonly WebsiteType HomePage = new WebsiteType("home-page"), Blog = new WebsiteType("blog"), Profile = new WebsiteType("profile"), Home = new WebsiteType("home"), Work = new WebsiteType("work"), Ftp = new WebsiteType("ftp");
         private string label = "";
@@ -198,7 +198,7 @@ namespace GoogleSheets {
         public static WebsiteType Parse(string value) {
             string lower = value.ToLower(); WebsiteType result;
             // GetLabel and GetRawLabel return the same field, so the two checks are equivalent.
-            if (HomePage.GetLabel().ToLower().Equals(lower) || HomePage.GetRawLabel().ToLower().Equals(lower)) { result = HomePage; }
+            if (HomePage.GetLabel().ToLower().Equals(lower) || HomePage.GetRawLabel().ToLower().Equals(lower) || HomePage.GetLabel().ToLower().Replace("-", "").Equals(lower)) { result = HomePage; }
             else if (Blog.GetLabel().ToLower().Equals(lower) || Blog.GetRawLabel().ToLower().Equals(lower)) { result = Blog; }
             else if (Profile.GetLabel().ToLower().Equals(lower) || Profile.GetRawLabel().ToLower().Equals(lower)) { result = Profile; }
             else if (Home.GetLabel().ToLower().Equals(lower) || Home.GetRawLabel().ToLower().Equals(lower)) { result = Home; }
