@@ -577,7 +577,7 @@ namespace GoogleSheets
 
                   // The name joins the two levels. For example, "name" + "givenName" gives
                   // "namegivenName".
-                  p.ar(childpath + childpath2, childval + childval2);
+                  p.ar(childpath + childpath2, childval2);
                 }
                 this.h.J("..");
               }
@@ -597,7 +597,7 @@ namespace GoogleSheets
                     string childpath2 = this.h.g(z);
                     string childval2 = this.h.h(z);
 
-                    p.ar(childpath + childpath2 + "#", childval + childval2);
+                    p.ar(childpath + childpath2 + "#", childval2);
                   }
                   this.h.J("..");
                 }
