@@ -152,10 +152,10 @@ namespace GoogleSheets
 				}
 				else
 				{
-					// When isbyid is not "true", the single xpathbyid path is used. Otherwise
+					// When isbyid is "true", the single xpathbyid path is used. Otherwise
 					// every numbered XPaths input is written, starting at 1 and stopping at the
 					// first empty one.
-					flag = ErrorContext.YP(context.HY("isbyid"), "true");
+					flag = !ErrorContext.YP(context.HY("isbyid"), "true");
 					if (!flag)
 					{
 						writer.u(response,
