@@ -275,7 +275,7 @@ namespace GoogleSheets
 					parsed = DateTime.SpecifyKind(t, DateTimeKind.Utc);
 					result = true;
 				}
-				else if (!result && DateTime.TryParse(adjusted, out t))
+				else if (!result && DateTime.TryParse(adjusted, DateTimeFormatInfo.CurrentInfo, DateTimeStyles.AdjustToUniversal, out t))
 				{
 					parsed = DateTime.SpecifyKind(t, DateTimeKind.Utc);
 					result = true;
