@@ -34,9 +34,9 @@ string feedLink = context.HY("feedlink");
 string id = context.HY("id");
 string name = context.HY("name");
 
-// Only name is checked here; feedlink and id are read but do not decide the path, although
-// FindWorksheetEntry still prefers a feedlink.
-if( !ErrorContext.fY(name) ){
+// Any of name, feedlink or id may decide the path; FindWorksheetEntry prefers a feedlink, then
+// the id, then the name.
+if( !ErrorContext.fY(name) || !ErrorContext.fY(feedLink) || !ErrorContext.fY(id) ){
 	// The lookup uses the sheetname input, not the worksheet input listed in the manifest.
 	worksheetUrl = FindWorksheetEntry(context,authToken,true);
 	if (ErrorContext.fY(worksheetUrl)) 

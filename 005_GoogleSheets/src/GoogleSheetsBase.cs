@@ -43,8 +43,12 @@ return worksheetUrl;
 protected internal string FindWorksheetEntry(IRequestContext context,string authToken,bool returnId){
 
 string feedUrl = ErrorContext.YI(context.HY("feedlink"),"");
-// A blank feedlink falls back to a lookup by spreadsheet name; if that also finds nothing, the
-// empty result goes back so the caller can raise its own "not found" error.
+string id = context.HY("id");
+// A blank feedlink falls back to the spreadsheet id, then to a lookup by spreadsheet name; if that
+// also finds nothing, the empty result goes back so the caller can raise its own "not found" error.
+// Only DeleteWorksheet (returnId) takes id as a spreadsheet id; for the row operations it names a
+// worksheet.
+if ( returnId && ErrorContext.fY(feedUrl) && !ErrorContext.fY(id)) feedUrl = FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
 if ( ErrorContext.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( ErrorContext.fY(feedUrl)) { return feedUrl;}}
 
 string response = this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");
