@@ -43,6 +43,8 @@ namespace GoogleSheets
    HeaderCollection parameters = ParamParser.h(challenge, ',');
    if(step == 1) {
     charset = ParamParser.p(parameters, "charset");
+    if(charset.Length == 0) {
+     charset = "utf-8";}
     qop = ParamParser.p(parameters, "qop");
     algorithm = ParamParser.p(parameters, "algorithm");
     if(algorithm.Length == 0) {
@@ -115,14 +117,15 @@ namespace GoogleSheets
    buffer.s(separator);
    buffer.m(nonce);
    buffer.s(separator);
-   buffer.s(nc);
-   buffer.s(separator);
-   buffer.m(cnonce);
-   buffer.s(separator);
-   buffer.m(qop);
-   buffer.s(separator);
+   if(qop.Length > 0) {
+    buffer.s(nc);
+    buffer.s(separator);
+    buffer.m(cnonce);
+    buffer.s(separator);
+    buffer.m(qop);
+    buffer.s(separator); }
    buffer.s(ToHex(Digest(hashAlgorithm, a2)));
-   // response = hex(H(hex(H(A1)):nonce:nc:cnonce:qop:hex(H(A2)))).
+   // response = hex(H(hex(H(A1)):nonce[:nc:cnonce:qop]:hex(H(A2)))), the bracketed part only with a qop.
    byte[] response = ToHex(Digest(hashAlgorithm, buffer.E()));
    buffer.B("username=\""+userName+"\"");
    buffer.m(",realm=\""+realm+"\"");
