@@ -268,7 +268,11 @@ namespace GoogleSheets
             // header.
             if (end == -1)
             {
-                end = header.Length - 1;
+                end = header.Length;
+                if (end > 0 && header[end - 1] == '"')
+                {
+                    end--;
+                }
             }
 
             return TextCodec.K(header, start, end);
