@@ -106,8 +106,8 @@ namespace GoogleSheets{
 			JsonObjectMap headers = new JsonObjectMap();
 			headers.Add("Slug", name);
 			headers.Add("X-Upload-Content-Type", contentType);
-			// This response is what gets parsed for the outputs below. The content request's own
-			// response is ignored.
+			// This response only supplies the Location header. The outputs below are parsed from
+			// the content request's response.
 			string response = SendRequestFull(InsertAction, "", authToken, url, headers, "", contentType, "3.0");
 			string location = "";
 			// Without a Location header there is nowhere to send the content, so the upload stops
@@ -120,9 +120,9 @@ namespace GoogleSheets{
 			// A local file is preferred over data even though data is described as overriding it.
 			// An empty data string still counts as present and is sent.
 			if (!ErrorContext.IsNullOrEmpty(localFile)) {
-				SendRequestFull(UpdateAction, "", authToken, location, headers, localFile, contentType, "3.0");
+				response = SendRequestFull(UpdateAction, "", authToken, location, headers, localFile, contentType, "3.0");
 			} else if (data != null) {
-				SendRequestFull(UpdateAction, data, authToken, location, headers, "", contentType, "3.0");
+				response = SendRequestFull(UpdateAction, data, authToken, location, headers, "", contentType, "3.0");
 			} else {
 				throw ErrorFactory2.Create("DocsUploadException", "Either LocalFile or FileData must be specified.", new object[0]);
 			}
