@@ -8,7 +8,7 @@ namespace GoogleSheets {
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
               "           name='http://www.formatlib.example/formatters/path' />"+
-          "<output desc=\"\"The extension of the file; i.e., '.htm'.\"\"/>"+
+          "<output desc=\"The extension of the file; i.e., '.htm'.\"/>"+
         "</mirorel:info>";
       return s;
     }
