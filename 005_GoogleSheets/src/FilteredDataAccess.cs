@@ -113,7 +113,7 @@ namespace GoogleSheets
                             string value = this.w.GetConnectionProperty(key.X);
                             // The single value is escaped before quoting; for example O'Brien
                             // becomes 'O''Brien'.
-                            builder.bH("Select * From Dummy WHERE {0}.{1} IN ('").bH(EscapeLiteral(value)).bH("')");
+                            builder.bH("Select * From Dummy WHERE {0}.{1} IN ('").bH(EscapeLiteral(value).Replace("{", "{{").Replace("}", "}}")).bH("')");
                         }
                         else
                         {
@@ -125,7 +125,7 @@ namespace GoogleSheets
                                 {
                                     // Joins the fixed values as a quoted list, for example
                                     // {"a","b"} gives 'a','b'.
-                                    builder.bH(count == 0 ? "" : ",").bH("'" + EscapeLiteral(key.r[i]) + "'");
+                                    builder.bH(count == 0 ? "" : ",").bH("'" + EscapeLiteral(key.r[i]).Replace("{", "{{").Replace("}", "}}") + "'");
                                     count++;
                                 }
                                 builder.bH(")");
