@@ -76,9 +76,22 @@ namespace GoogleSheets {
             if (!ErrorContext.fY(sBold)) {
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/bold", sBold, CategoryCatalog<CategoryKind>.y);
             }
-            // The mask always covers both backgroundColor and textFormat, so any parts not sent in
-            // this request are reset.
-            string fields = "userEnteredFormat(backgroundColor,textFormat)";
+            // The mask covers only the parts sent in this request, so other existing formatting is
+            // kept; when none is sent, backgroundColor and textFormat are reset.
+            string fields = "";
+            if (!ErrorContext.fY(scolor)) {
+                fields += "userEnteredFormat.backgroundColor,";
+            }
+            if (!ErrorContext.fY(sFontSize)) {
+                fields += "userEnteredFormat.textFormat.fontSize,";
+            }
+            if (!ErrorContext.fY(sFontFamily)) {
+                fields += "userEnteredFormat.textFormat.fontFamily,";
+            }
+            if (!ErrorContext.fY(sBold)) {
+                fields += "userEnteredFormat.textFormat.bold,";
+            }
+            fields = (fields.Length == 0) ? "userEnteredFormat(backgroundColor,textFormat)" : fields.TrimEnd(',');
 
             json.h("/JSON/requests[0]/repeatCell/fields", fields, CategoryCatalog<CategoryKind>.G);
 
@@ -106,9 +119,8 @@ namespace GoogleSheets {
             double convertedValue = (newColor / 255);
             string preStr = ErrorContext.fa(convertedValue);
             if (preStr.Contains(".")) {
-                // Takes the dot and two digits after it; this assumes the formatted text has at
-                // least two digits after the dot.
-                preStr = StringHelper.m(preStr, 0, preStr.IndexOf(".") + 3);
+                // Takes the dot and up to two digits after it.
+                preStr = StringHelper.m(preStr, 0, Math.Min(preStr.Length, preStr.IndexOf(".") + 3));
             }
 
             return preStr;

@@ -40,5 +40,21 @@ namespace GoogleSheets.Tests {
 				Assert.Contains("\"index\":0", Posted(server, new AddSheetAction(), "SpreadsheetId", Id, "Title", "Front", "Index", "0"));
 			}
 		}
+
+		/// <summary>51, 102 and 153 are 0.2, 0.4 and 0.6 of 255: one digit after the dot.</summary>
+		[Fact]
+		public void FormatRangeTakesChannelsOfOneDecimalDigit() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Assert.Contains("\"backgroundColor\":{\"red\":0.2,\"green\":0.4,\"blue\":0.6}", Posted(server, new FormatRangeAction(), "SpreadsheetId", Id, "SheetId", "0", "Range", "A1:B2", "BackgroundColor", "51,102,153"));
+			}
+		}
+
+		/// <summary>Only bold is given, so only bold is in the field mask: the cells keep their background and other text settings.</summary>
+		[Fact]
+		public void FormatRangeOfBoldOnlyKeepsTheOtherFormatting() {
+			using (LocalSheetsServer server = new LocalSheetsServer(Respond)) {
+				Assert.Contains("\"fields\":\"userEnteredFormat.textFormat.bold\"", Posted(server, new FormatRangeAction(), "SpreadsheetId", Id, "SheetId", "0", "Range", "A1:B2", "Bold", "true"));
+			}
+		}
 	}
 }
