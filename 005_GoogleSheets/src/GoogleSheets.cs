@@ -113,7 +113,7 @@ namespace GoogleSheets
                             // followed by the closing tag is replaced, and an element whose old
                             // text differs from its serialized form will not be found.
                             insertURL = insertURL.Replace(links.oH(i) + "</content>", 
-                                currentOperationState.HY("content") + "</content>");
+                                ErrorContext.fD(currentOperationState.HY("content")) + "</content>");
                         }
                     }
                     else
@@ -128,7 +128,7 @@ namespace GoogleSheets
                                 // tag is swapped for the new value, and an empty title input
                                 // leaves the entry untouched.
                                 insertURL = insertURL.Replace(links.oH(i) + "</title>", 
-                                    currentOperationState.HY("title") + "</title>");
+                                    ErrorContext.fD(currentOperationState.HY("title")) + "</title>");
                             }
                         }
                         else
@@ -140,7 +140,7 @@ namespace GoogleSheets
                                 if (!doorExpression)
                                 {
                                     insertURL = insertURL.Replace(links.oH(i) + "</subtitle>", 
-                                       currentOperationState.HY("subtitle") + "</subtitle>");   
+                                       ErrorContext.fD(currentOperationState.HY("subtitle")) + "</subtitle>");   
                                 }
                             }
                         }
