@@ -115,6 +115,11 @@ namespace GoogleSheets
 			{
 				int number = (int)nameCounts.O(a.ToLower());
 				string new_key = MakeUniqueName(a, number);
+				while (nameCounts.ContainsKey(new_key.ToLower()))
+				{
+					number++;
+					new_key = MakeUniqueName(a, number);
+				}
 				columnMap.p(new_key, b);
 				nameCounts.p(a.ToLower(), number + 1);
 				// The generated name is recorded too, so a later real column with that name is
