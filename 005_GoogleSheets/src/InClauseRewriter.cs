@@ -32,15 +32,18 @@ namespace GoogleSheets {
 					// parsed query.
 					CollectFilters((EvdeFen.Sql.SqlParser)parser.Clone());
 					Prepare();
-					BuildQueries(query);
-					if(queries.GetCount()>0) {
-						result=queries.ToTypedArray(typeof(SQLQuery));
+					try {
+						BuildQueries(query);
+						if(queries.GetCount()>0) {
+							result=queries.ToTypedArray(typeof(SQLQuery));
+						}
+					} finally {
 						// Lists are cleared after each call so the next rewrite starts empty;
 						// Prepare is expected to refill inValuesByColumn.
 						queries.Clear();
+						inValuesByColumn.Clear();
+						columnFilters.Clear();
 					}
-					inValuesByColumn.Clear();
-					columnFilters.Clear();
 				}
 				return result;
 			}
