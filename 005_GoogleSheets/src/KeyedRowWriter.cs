@@ -26,14 +26,14 @@ namespace GoogleSheets {
             if (isFirstRow) {
                 ArrayList arr = mWBRow.HY();
                 arr[0] = primaryKeyIdentifier;
-                // Removing position 1 shifts the later items left by one, which the x + 1 below
+                // Removing position 1 shifts the later items left by one, which the x - 1 below
                 // relies on.
                 arr.RemoveAt(1);
                 // Runs backwards and stops before 0 so the primary key name is never overwritten.
                 for (Int32 x = arr.Count - 1; x > 0; x--) {
                     if (columnMap.ContainsKey(SheetsFormatter.ToColumnLetters(x - 1)))
                     {
-                        arr[x + 1] = columnMap.m(SheetsFormatter.ToColumnLetters(x - 1));
+                        arr[x] = columnMap.m(SheetsFormatter.ToColumnLetters(x - 1));
                     }
                 }
             }
