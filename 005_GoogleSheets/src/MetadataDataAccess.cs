@@ -2209,6 +2209,7 @@ namespace GoogleSheets
                 }
                 catch (System.Exception)
                 {
+                    access = null;
                 }
             }
             return result;
