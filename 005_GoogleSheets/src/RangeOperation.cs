@@ -121,8 +121,9 @@ namespace GoogleSheets {
         // A requested maxrow above the worksheet's row count is cut to that count. RowCount is
         // compared here after the feed is resolved, since it is set while the worksheet is looked
         // up.
-        if (ErrorContext.YD(maxRow, 0) > ErrorContext.YD(RowCount, 0)) {
+        if (!ErrorContext.fY(RowCount) && ErrorContext.YD(maxRow, 0) > ErrorContext.YD(RowCount, 0)) {
           maxRow = RowCount;
+          LastRow = ErrorContext.YD(maxRow, -1);
         }
 
         bool isMinRowSpecified  = !ErrorContext.fY(minRow);
