@@ -295,7 +295,7 @@ internal class RssDataQuery
                     SetCurrentPath((String)paths.I(index));
                     CollectAttribute(current, "@", false, 0, record);
                 }
-                String[] rawNames = Source.lG().HM("rawxml#");
+                String[] rawNames = Source != null ? Source.lG().HM("rawxml#") : new String[0];
                 for (int raw = 0 ; raw < rawNames.Length; raw++)
                 {
                     CollectAttribute((String)paths.I(index), Source.HY(rawNames[raw]), true, raw, record);
@@ -570,8 +570,8 @@ internal class RssDataQuery
             }
             if (path.EndsWith("/"))
             {
-                // Removes two characters when the path ends in a separator.
-                path = StringHelper.Substring(path, 0, path.Length - 2);
+                // Removes the trailing separator when the path ends in one.
+                path = StringHelper.Substring(path, 0, path.Length - 1);
             }
             if (relativePath.StartsWith("/"))
             {
@@ -601,6 +601,7 @@ internal class RssDataQuery
             for (int match = 0 ; match < matches.R(); match++)
             {
                 String key;
+                value = null;
                 SetCurrentPath((String)matches.I(match));
                 if (isAttribute)
                 {
@@ -617,6 +618,10 @@ internal class RssDataQuery
                             }
                             break;
                         }
+                    }
+                    if (value == null)
+                    {
+                        continue;
                     }
                 }
                 else
@@ -940,10 +945,9 @@ internal class RssDataQuery
                         {
                             if (ErrorContext.fY(attribute))
                             {
-                                // The 1-based position assumes records line up one to one with the
-                                // expanded paths, which holds only when no record was dropped as
-                                // empty.
-                                SetCurrentPath(basePath + "[" + (index + 1) + "]");
+                                // The record's source path, stored under "rss:title", locates its
+                                // node.
+                                SetCurrentPath((String)record.O("rss:title"));
                                 Source.ar(name + "#", GetCurrentText());
                             }
                             else
