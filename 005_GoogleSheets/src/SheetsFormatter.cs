@@ -17,7 +17,7 @@ namespace GoogleSheets {
             bool bcR = ErrorContext.YP(orientation, "rows");
             sc = sc + (bcR ? "A" + start : ToColumnLetters(start - 1) + "1") + ":";
             if (end > 0) {
-              sc = sc + (bcR ? "" + end : ToColumnLetters(end));
+              sc = sc + (bcR ? "" + end : ToColumnLetters(end - 1));
             }
             else {
               sc = sc + "ZZ";
