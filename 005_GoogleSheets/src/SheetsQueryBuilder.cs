@@ -116,9 +116,9 @@ namespace GoogleSheets
 
         if (check)
         {
-          // Column collection stops at the first column with no value expression; any columns
-          // after it are skipped.
-          return;
+          // A column with no value expression is skipped; the columns after it are still
+          // collected.
+          continue;
         }
 
         SqlApiHelpers.ApplyValueFilter((EvdeFen.Sql.SqlValueExpression)(column.GetValueExpr()), operand);
@@ -242,7 +242,7 @@ namespace GoogleSheets
 
         bool leftResult = false, rightResult = false;
 
-        // Only AND is translated. An OR leaves both sides false, so the whole condition counts as
+        // Only AND is translated. An OR is recorded as unsupported, so the whole condition counts as
         // not comparable.
         check = logicOp == EvdeFen.Sql.SqlLogicalOperator.And;
         if (check)
@@ -251,6 +251,10 @@ namespace GoogleSheets
           // it.
           leftResult = this.TranslateCondition(sc.GetLeft(), leftFilters, negated);
           rightResult = this.TranslateCondition(sc.GetRight(), filters, negated);
+        }
+        else
+        {
+          this.UnsupportedConditions.Add(new ExpressionEntry(expression, EvdeFen.Sql.OperationRank.Where));
         }
 
         isComparable = (rightResult && leftResult);
@@ -328,7 +332,7 @@ namespace GoogleSheets
       //Filterable set- lets see whether we can translate this or not.
       bool filterable = ErrorContext.Ys(left.F.GetExtraInfo("other:filterable"), false) && SqlApiHelpers.ContainsComparison(left.F.GetExtraInfo("other:supportedoperators"), comparison);
 
-      if (!filterable)
+      if (!filterable || negated)
       {
         added = false;
       }
