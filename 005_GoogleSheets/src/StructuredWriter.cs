@@ -166,6 +166,7 @@ namespace GoogleSheets
         /// </summary>
         public void Reset()
         {
+            CloseOutput();
             this.queryExpression = "";
             this.inputText = "";
             outputBuffer = new System.Text.StringBuilder();
