@@ -286,7 +286,8 @@ namespace GoogleSheets
 		public string GetAuthTag()
 		{
 			string result;
-			bool flag = authTagHex.s() > 0 || !(authTagBytes.s() > 0);
+			authTagHex.p();
+			bool flag = !(authTagBytes.s() > 0);
 			if (!flag)
 			{
 				BufferUtil.d(authTagBytes.I(), authTagBytes.s(), authTagHex);
