@@ -70,7 +70,7 @@ namespace GoogleSheets
 			bool flag = this.websiteType.IsCustom();
 			if (flag)
 			{
-				context.AddValue("website_customtype#", text);
+				context.AddValue("website_customtype#", this.websiteType.GetRawLabel());
 				context.AddValue("website_custom#", this.url);
 			}
 			else
