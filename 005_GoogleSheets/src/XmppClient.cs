@@ -1170,7 +1170,7 @@ namespace GoogleSheets
 			lock (this.SyncRoot)
 			{
 				bool autoConnect = !(this.IsConnected());
-				String toAttribute = " to='" + this.CreateJid(to).FullJid + "'";
+				String toAttribute = " to='" + this.EscapeXml(this.CreateJid(to).FullJid) + "'";
 				String fromAttribute = " from='" + this.GetFullJid() + "'";
 				String typeAttribute = " type='" + XmppClient.MessageTypeNames[this.messageType] + "'";
 				String id = "XMPPMessage" + this.NextMessageId();
@@ -1219,16 +1219,25 @@ namespace GoogleSheets
 				String xml = string.Concat(parts);
 				this.messageText = this.messageHtml = this.messageSubject = this.messageThread = "";
 				this.messageExtraXml.SetLength(0);
-				if (autoConnect)
+				try
 				{
-					this.LoginSequence();
-				} // End If
-				this.SendXml(xml);
-				if (autoConnect)
+					if (autoConnect)
+					{
+						this.LoginSequence();
+					} // End If
+					this.SendXml(xml);
+					if (autoConnect)
+					{
+						this.DoEvents();
+					} // End If
+				}
+				finally
 				{
-					this.DoEvents();
-					this.LogoutSequence();
-				} // End If
+					if (autoConnect)
+					{
+						this.LogoutSequence();
+					} // End If
+				}
 				messageId = id;
 			}
 			return messageId;
@@ -1311,7 +1320,7 @@ namespace GoogleSheets
 		private String NextMessageId()
 		{
 			Byte[] data = TextCodec.IntToBytes(this.messageSequence = this.messageSequence + 1);
-			String id = this.lastId = TextCodec.BytesToString(TextCodec.EncodeBytes(8, data));
+			String id = TextCodec.BytesToString(TextCodec.EncodeBytes(8, data));
 			return id;
 		}
 		
@@ -2352,7 +2361,7 @@ namespace GoogleSheets
 					{
 						id = this.stanzaXml.GetAttribute("id");
 						type = this.stanzaXml.GetAttribute("type");
-						isResponse = (TextCodec.EqualsIgnoreCase(id, this.lastId) && TextCodec.EqualsIgnoreCase(type, "result"));
+						isResponse = (TextCodec.EqualsIgnoreCase(id, this.lastId) && (TextCodec.EqualsIgnoreCase(type, "result") || TextCodec.EqualsIgnoreCase(type, "error")));
 					}
 					else
 					{
