@@ -299,9 +299,16 @@ namespace SshTransport
             else
             {
                 skip = !ByteUtil.JS("none", supported[0]);
-                if (!skip)
+                if (!skip && "compression".Equals(kind))
                 {
                     accepted.E("none");
+                }
+                else if (!skip)
+                {
+                    for (System.Int32 candidate = 1; candidate < supported.Length; candidate++)
+                    {
+                        accepted.E(supported[candidate]);
+                    }
                 }
             }
             skip = !(accepted.U() == 0);
