@@ -93,6 +93,10 @@ namespace SshTransport
 					{
 						selectText.ed("SELECT");
 					}
+					else
+					{
+						selectText.ed(",");
+					}
 
 					selectText.ed(" @");
 					selectText.ed(name);

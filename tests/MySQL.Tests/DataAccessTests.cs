@@ -107,6 +107,28 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AProcedureCallGivesBothOfItsOutputParameters()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT, OUT c INT) BEGIN SET b = a * 2; SET c = a + 1; END");
+            try
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("a", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.INPUT, 21));
+                values.Add(new QueryParameter("b", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.OUTPUT, null));
+                values.Add(new QueryParameter("c", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.OUTPUT, null));
+                ISPResultSet result = (ISPResultSet)handle.ExecuteQuery(4, "EXEC " + procedure, values, 0);
+
+                Assert.Equal(42, Convert.ToInt32(result.GetOutputValue("b", ColumnInfo.DATA_TYPE_INTEGER)));
+                Assert.Equal(22, Convert.ToInt32(result.GetOutputValue("c", ColumnInfo.DATA_TYPE_INTEGER)));
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void GetSchemaListsTheTableAndItsColumns()
         {
             DataTable tables = handle.GetSchema("Tables", new string[] { null, MariaDbTests.Database, table });
