@@ -137,7 +137,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 if (sshMatch.Success())
                 {
                     text = sshMatch.Group(6);
-                    data = StringHelper.FromBase64Text(text);
+                    data = StringHelper.ToBytes(text);
                 }
 
                 this.PublicKeyBytes = data;
@@ -419,11 +419,11 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                         value = value.Trim();
                         if (PathHelpers.Matches(name, "DEK-Info"))
                         {
-                            // DEK-Info is "cipher,hex IV". The IV is read as 8 bytes, so a header
-                            // with no comma makes parts[1] fail.
+                            // DEK-Info is "cipher,hex IV". The IV length follows the hex text, so a
+                            // header with no comma makes parts[1] fail.
                             var parts = StringHelper.Split(value, ",", true);
                             DEK_Info = parts[0];
-                            EncIV = StringHelper.HexToBytes(8, StringHelper.ToBytes(parts[1]));
+                            EncIV = StringHelper.HexToBytes(parts[1].Length / 2, StringHelper.ToBytes(parts[1]));
                         }
                     }
                 }
@@ -643,8 +643,8 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
     }
 
     /// <summary>
-    /// Reads an openssh-key-v1 blob, decrypting the private section with AES-CBC when the KDF is
-    /// bcrypt. Only the first key in the blob is read.
+    /// Reads an openssh-key-v1 blob, decrypting the private section with AES (CTR or CBC, by cipher
+    /// name) when the KDF is bcrypt. Only the first key in the blob is read.
     /// </summary>
     private static IKeyPair DecodeOpenSshKey(byte[] data, string passphrase, string password)
     {
@@ -664,8 +664,9 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 throw new CryptoWrapException("Error decoding MAGIC.");
             }
 
-            // Skips the cipher name; bcrypt output is always used as AES-CBC key material below.
-            reader.ReadString();
+            // Reads the cipher name; bcrypt output is used as AES key material below, in counter
+            // mode for "-ctr" names and CBC otherwise.
+            var cipherName = reader.ReadString();
             var kdfName = reader.ReadString();
         
             if (PathHelpers.Matches(kdfName, "none"))
@@ -733,7 +734,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 // are left unread.
                 CryptoApi.SetPadding(symmetricAlgorithm, PaddingMode.None);
                 var transform = symmetricAlgorithm.CreateDecryptor(key, iv);
-                var decrypted = transform.TransformFinalBlock(reader.ReadRaw(length), 0, length);
+                var decrypted = cipherName.EndsWith("-ctr", StringComparison.OrdinalIgnoreCase) ? DecryptCtr(symmetricAlgorithm, key, iv, reader.ReadRaw(length)) : transform.TransformFinalBlock(reader.ReadRaw(length), 0, length);
                 // Puts the decrypted bytes back into the reader so the code after this reads the
                 // private section the same way for encrypted and plain keys.
                 reader.Reset();
@@ -796,6 +797,29 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         return result;
     }
     
+    private static byte[] DecryptCtr(SymmetricAlgorithm algorithm, byte[] key, byte[] iv, byte[] input)
+    {
+        CryptoApi.SetMode(algorithm, CipherMode.ECB);
+        var encryptor = algorithm.CreateEncryptor(key, iv);
+        var counter = (byte[])iv.Clone();
+        var stream = new byte[16];
+        var output = new byte[input.Length];
+        for (int i = 0; i < input.Length; i += 16)
+        {
+            encryptor.TransformBlock(counter, 0, 16, stream, 0);
+            for (int j = 0; j < 16 && i + j < input.Length; j++)
+            {
+                output[i + j] = (byte)(input[i + j] ^ stream[j]);
+            }
+
+            for (int k = 15; k >= 0 && ++counter[k] == 0; k--)
+            {
+            }
+        }
+
+        return output;
+    }
+
     private static IKeyPair DecodePkcs8Key(byte[] data, bool isBase64, bool isEncrypted, string passphrase, string password)
     {
         IKeyPair result = null;
@@ -1218,8 +1242,8 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             }
         }
 
-        // found is null when no entry matched, and this line then throws.
-        ICertificateContext result = CreateCertificateContext(found.Certificate);
+        // found is null when no entry matched, and the result is then null.
+        ICertificateContext result = CreateCertificateContext(found?.Certificate);
         return result;
     }
 
