@@ -152,7 +152,7 @@ namespace SshTransport
 			new CharsetInfo(54, "utf16", "utf16_general_ci", true, true, 1, "utf-16BE", "utf16", 1, "utf16_general_ci", 4),
 			new CharsetInfo(56, "utf16le", "utf16le_general_ci", true, true, 1, "UTF-16LE", "UTF-16LE", 1, "utf16le_general_ci", 4),
 			new CharsetInfo(57, "cp1256", "cp1256_general_ci", true, true, 1, "cp1256", "cp1256", 1, "cp1256_general_ci", 1),
-			new CharsetInfo(59, "cp1256", "cp1257_general_ci", true, true, 1, "windows-1257", "cp1257", 1, "cp1257_general_ci", 1),
+			new CharsetInfo(59, "cp1257", "cp1257_general_ci", true, true, 1, "windows-1257", "cp1257", 1, "cp1257_general_ci", 1),
 			new CharsetInfo(60, "utf32", "utf32_general_ci", true, true, 1, "utf-32BE", "utf32", 1, "utf32_general_ci", 4),
 			new CharsetInfo(63, "binary", "binary", true, true, 1, "iso-8859-1", "iso-8859-1", 1, "Binary", 1),
 			new CharsetInfo(92, "geostd8", "geostd8_general_ci", true, true, 1, "windows-1252", "Cp1252", 1, "geostd8_general_ci", 1),

@@ -137,6 +137,23 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void ACp1257ConnectionReadsBalticText()
+        {
+            MySqlClientConnection baltic = Open(Password, "characterset", "cp1257");
+            try
+            {
+                MySqlResultSet rows = new QueryContext("SELECT CONVERT(0xE0EFFE USING cp1257)", 1, baltic).c();
+                Assert.True(rows.Next());
+                Assert.Equal("\u0105\u013c\u017e", (string)rows.GetValue(0, FieldType.String));
+                rows.Close();
+            }
+            finally
+            {
+                baltic.Close();
+            }
+        }
+
+        [Fact]
         public void UseSslRunsTheSessionOverTls()
         {
             // .ci/run starts the server with a certificate; SSLServerCert "*" accepts it.
