@@ -83,7 +83,7 @@ AddCharset("latin2","latin2",28592,1);
 AddCharset("latin3","latin3",28593,1);
 AddCharset("latin4","latin4",28594,1);
 AddCharset("latin5","latin5",28599,1);
-AddCharset("latin7","iso-8859-7",28597,1);
+AddCharset("latin7","iso-8859-13",28603,1);
 AddCharset("latvian","iso-8859-13",28603,1);
 AddCharset("latvian1","iso-8859-13",28603,1);
 AddCharset("sjis","sjis",932,2);
