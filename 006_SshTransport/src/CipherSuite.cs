@@ -546,7 +546,7 @@ namespace SshTransport
             }
             else
             {
-                d = GetKeySize();
+                d = IsStreamCipher() ? GetKeySize() : GetBlockSize() / 8;
             }
 
             return d;
