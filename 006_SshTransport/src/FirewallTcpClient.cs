@@ -259,7 +259,7 @@ namespace SshTransport
 
 		public string GetNtlmUserName()
 		{
-			string userName = this.ntlmSession.i();
+			string userName = this.ntlmSession == null ? "" : this.ntlmSession.j();
 			return userName;
 		}
 
@@ -1259,7 +1259,7 @@ namespace SshTransport
 
 		public void Connect()
 		{
-			ConnectWithOptions(false);
+			ConnectWithOptions(true);
 		}
 
 		internal string ReadResponse(int length, string encoding)
@@ -2163,14 +2163,14 @@ namespace SshTransport
 				try
 				{
 					// Byte 9 of the saved status line is the first digit of the status code
-					// ("HTTP/1.x NNN"): 50 is '2' (tunnel open) and 52 is '4' (rejected). Any
-					// other code falls through without completing, and a status line shorter than
-					// ten bytes throws and is reported as a firewall error.
+					// ("HTTP/1.x NNN"): 50 is '2' (tunnel open). Any other code is rejected, and
+					// a status line shorter than ten bytes throws and is reported as a firewall
+					// error.
 					if (firewallResponse[9] == 50)
 					{
 						CompleteConnection();
 					}
-					else if (firewallResponse[9] == 52)
+					else
 					{
 						throw new ConnectionException(118, "Firewall error. " + ByteUtil.LD(firewallResponse, errorEncoding) + ".");
 					}
@@ -2319,6 +2319,7 @@ namespace SshTransport
 					else
 					{
 						proxyState = 2;
+						contentLength = 0;
 					}
 					break;
 				case 2:
@@ -2337,9 +2338,14 @@ namespace SshTransport
 						proxyState = 3;
 						engine.ea(false);
 						engine.eC(PlatformInfo.byt);
+						if (contentLength == 0)
+						{
+							proxyState = 4;
+							goto case 4;
+						}
 					}
-					// The blank line is also passed to the header parser. It matches no header
-					// name, so it changes nothing.
+					// When a body follows, the blank line is also passed to the header parser. It
+					// matches no header name, so it changes nothing.
 					name = HeaderParser.X(line);
 					value = HeaderParser.n(line);
 					if (StringUtil.E(name, "Content-Length"))
