@@ -824,7 +824,7 @@ namespace SshTransport
 		}
 
 		/// <summary>
-		/// Marks the given characters with the whitespace class.
+		/// Adds characters that may continue a name.
 		/// </summary>
 		public void SetExtraNameChars(string nt)
 		{
@@ -836,8 +836,8 @@ namespace SshTransport
 
 			for (int i = 0; i < nt.Length; i++)
 			{
-				// Marks each character with class 1, the same class used for whitespace.
-				this.charClasses[nt[i]] |= 1;
+				// Each character can continue a name.
+				this.charClasses[nt[i]] |= 4;
 			}
 			extraNameChars = nt;
 		}
@@ -1925,7 +1925,10 @@ namespace SshTransport
 				att = EncodingUtil.JU(n, loc + 1);
 			}
 
-			ns = LookupAttributeNamespace(prefix);
+			if (!prefix.Equals("xml"))
+			{
+				ns = LookupAttributeNamespace(prefix);
+			}
 			ElementInfo result = new ElementInfo(prefix, att, ns, n);
 			return result;
 		}
@@ -2699,6 +2702,12 @@ namespace SshTransport
 				bool end_ele = c == '>';
 				if (c == '&')
 				{
+					if (!hasEntityInValue)
+					{
+						hasEntityInValue = true;
+						valueBuilder.S(0);
+					}
+					tokenEnd = this.position - 1;
 					this.state = StateUnquotedEntity;
 					entityStart = this.position;
 					return;
