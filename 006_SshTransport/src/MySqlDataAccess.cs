@@ -1144,9 +1144,10 @@ namespace SshTransport
 			} 
 			catch(SerializationException e)
 			{
-				// A partly opened connection is closed if applying its settings fails, though the
-				// field keeps the reference to it.
+				// A partly opened connection is closed if applying its settings fails, and the
+				// field is cleared so Connect can be called again.
 				if (this.connection != null) {this.connection.Close();}
+				this.connection = null;
 				throw new SerializationException("DataContext", CryptoWrapException.T(e));
 			}
 		}
@@ -1700,12 +1701,13 @@ namespace SshTransport
 			}
 			else
 			{
-				query = "SELECT \n    TABLE_SCHEMA AS PKTABLE_CAT,\n    'def' AS PKTABLE_SCHEM,\n    REFERENCED_TABLE_NAME AS PKTABLE_NAME,\n    REFERENCED_COLUMN_NAME AS PKCOLUMN_NAME,\n    TABLE_SCHEMA AS FKTABLE_CAT,\n    'def' AS FKTABLE_SCHEM,\n    TABLE_NAME AS FKTABLE_NAME,\n    COLUMN_NAME AS FKCOLUMN_NAME,\n    ORDINAL_POSITION AS KEY_SEQ,\n    0 AS UPDATE_RULE,\n    3 AS UPDATE_RULE,\n    CONSTRAINT_NAME AS FK_NAME,\n    7 AS DEFERRABILITY\nFROM\n    information_schema.KEY_COLUMN_USAGE\nWHERE\n    (TABLE_SCHEMA = {0}\n        OR {0} IS NULL)\n        AND (TABLE_NAME = {1} OR {1} IS NULL)\n        AND CONSTRAINT_NAME != 'PRIMARY'";
+				query = "SELECT \n    TABLE_SCHEMA AS PKTABLE_CAT,\n    'def' AS PKTABLE_SCHEM,\n    REFERENCED_TABLE_NAME AS PKTABLE_NAME,\n    REFERENCED_COLUMN_NAME AS PKCOLUMN_NAME,\n    TABLE_SCHEMA AS FKTABLE_CAT,\n    'def' AS FKTABLE_SCHEM,\n    TABLE_NAME AS FKTABLE_NAME,\n    COLUMN_NAME AS FKCOLUMN_NAME,\n    ORDINAL_POSITION AS KEY_SEQ,\n    0 AS UPDATE_RULE,\n    3 AS UPDATE_RULE,\n    CONSTRAINT_NAME AS FK_NAME,\n    7 AS DEFERRABILITY\nFROM\n    information_schema.KEY_COLUMN_USAGE\nWHERE\n    (TABLE_SCHEMA = {0}\n        OR {0} IS NULL)\n        AND (TABLE_NAME = {1} OR {1} IS NULL)\n        AND CONSTRAINT_NAME != 'PRIMARY'\n        AND REFERENCED_TABLE_NAME IS NOT NULL";
 			}
 
 			// {0} and {1} are replaced by quoted escaped literals, or the word NULL, which makes
 			// the matching filter always true.
-			QueryContext statement = new QueryContext(SecurityHelpers.iK(query, new String[] { (schema == null ? "NULL" : "'" + EscapeLiteral(schema) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
+			String schemaName = ProtocolHelper.IsEnabled ? schema : catalog;
+			QueryContext statement = new QueryContext(SecurityHelpers.iK(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
 			MySqlResultSet resultSet = statement.c();
 					
 			while (resultSet.Next())

@@ -206,6 +206,24 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void SysForeignKeysListsAForeignKeyButNotAUniqueKey()
+        {
+            string child = "c_" + table;
+            Run("CREATE UNIQUE INDEX u_name ON " + table + " (name)");
+            Run("CREATE TABLE " + child + " (id INT PRIMARY KEY, parent INT, CONSTRAINT fk_parent FOREIGN KEY (parent) REFERENCES " + table + " (id))");
+            try
+            {
+                Func<string, string[]> keysOf = name => { DataTable keys = new DataTable(); keys.Load(new MySQLDataReader(Run("SELECT ColumnName FROM sys_foreignkeys WHERE TableName = @t", "t", name), null, CommandBehavior.Default)); return keys.Rows.Cast<DataRow>().Select(row => (string)row["ColumnName"]).ToArray(); };
+                Assert.Equal(new[] { "parent" }, keysOf(child));
+                Assert.Empty(keysOf(table));
+            }
+            finally
+            {
+                Run("DROP TABLE " + child);
+            }
+        }
+
+        [Fact]
         public void SysProcedureParametersListsAProcedureWhoseNameHoldsAnUnderscore()
         {
             string procedure = "p_" + table;
