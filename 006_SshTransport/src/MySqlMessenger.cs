@@ -90,6 +90,7 @@ namespace SshTransport
 
 		public void SetTracer(SqlLogger logger)
 		{
+			this.tracer = logger;
 			this.socket.SetLogger(logger);
 		}
 
@@ -129,6 +130,10 @@ namespace SshTransport
 			bool flag;
 			while (!this.receiver.HasPendingPackets())
 			{
+				if (this.status == 3)
+				{
+					throw LocalizedMessages.CreateException("Receiving", "The received data could not be parsed.", new object[0]);
+				}
 				long num2 = ArrayUtil.U();
 				if (num2 > num && this.socket.GetCount() > 0)
 				{
@@ -169,6 +174,7 @@ namespace SshTransport
 			// The receiver is cleared before sending so leftover partial bytes are not joined to
 			// the new reply.
 			this.receiver.Reset();
+			this.status = 0;
 			bool flag = this.tracer != null;
 			if (flag)
 			{
