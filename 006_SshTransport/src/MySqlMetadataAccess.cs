@@ -2671,6 +2671,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				access = access.GetNext();
 			}catch(System.Exception){
+				access = null;
 			}
 		}
 		bool result = supported;
