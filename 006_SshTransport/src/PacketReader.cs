@@ -59,8 +59,13 @@ namespace SshTransport
 						if (next != 0)
 						{
 							terminated = false;
-							// The bytes read while checking the terminator are not all put back.
-							buffer.pg(current);
+							// The zero bytes read while checking the terminator are kept, and the
+							// non-zero byte is appended after them.
+							for (int zero = 0; zero < index; zero++)
+							{
+								buffer.pg(0);
+							}
+							current = next;
 							break;
 						}
 					}
