@@ -669,7 +669,7 @@ namespace SshTransport {
           byte[]            passwordBytes;
           byte[]            encrypted;
 
-          passwordBytes = SecurityHelpers.GetBytes(userPassword, "ASCII");
+          passwordBytes = SecurityHelpers.GetBytes(userPassword, "UTF-8");
 
           PacketWriter           writer = new PacketWriter();
 

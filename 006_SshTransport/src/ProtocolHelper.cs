@@ -73,7 +73,7 @@ namespace SshTransport
             byte[] hash;
             try
             {
-                byte[] passwordBytes = SecurityHelpers.GetBytes(password, "ASCII");
+                byte[] passwordBytes = SecurityHelpers.GetBytes(password, "UTF-8");
                 Sha256Hash sha = new Sha256Hash();
                 byte[] passwordHash = sha.ComputeHash(passwordBytes);
                 // Here the order is reversed compared with the native method: the double hash
@@ -103,7 +103,7 @@ namespace SshTransport
             byte[] result;
             try
             {
-                byte[] passwordBytes = SecurityHelpers.GetBytes(password, "ASCII");
+                byte[] passwordBytes = SecurityHelpers.GetBytes(password, "UTF-8");
                 HashAlgorithm sha = (HashAlgorithm)new SHA1Managed();
                 byte[] passwordHash = sha.ComputeHash(passwordBytes);
                 PacketWriter writer = new PacketWriter();
@@ -256,7 +256,7 @@ namespace SshTransport
                 // invalid header.
                 if (header == 254)
                 {
-                    if (!reader.HasMoreBytes())
+                    if (reader.HasMoreBytes())
                     {
                         warningCount = (short)reader.ReadUInt16();
                         statusFlags = (short)reader.ReadUInt16();

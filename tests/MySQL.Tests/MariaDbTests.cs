@@ -120,6 +120,19 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void TwoSelectsSentTogetherGiveBothResults()
+        {
+            // The end-of-rows packet of the first result says that another result follows.
+            MySqlResultSet rows = new QueryContext("SELECT 'a'; SELECT 'b'", 1, connection).c();
+            Assert.True(rows.Next());
+            Assert.Equal("a", (string)rows.GetValue(0, FieldType.String));
+            Assert.True(rows.NextResult());
+            Assert.True(rows.Next());
+            Assert.Equal("b", (string)rows.GetValue(0, FieldType.String));
+            rows.Close();
+        }
+
+        [Fact]
         public void TheAddInsInformationSchemaQueryListsTheDatabasesTables()
         {
             // DataProvider/MySQL.vb, DataObjects: TABLE_NAME is the third column of INFORMATION_SCHEMA.TABLES.
