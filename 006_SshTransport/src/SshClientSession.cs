@@ -1158,6 +1158,23 @@ namespace SshTransport {
 			string text=time.X("yyyy-MM-dd HH:mm:ss");
 			return text;
 		}
+		private bool PrincipalsContain(byte[] principals,string host) {
+			int offset=0;
+			while(host!=null&&offset+4<=principals.Length) {
+				int length=(principals[offset]<<24)|(principals[offset+1]<<16)|
+					(principals[offset+2]<<8)|principals[offset+3];
+				offset+=4;
+				if(length<0||offset+length>principals.Length) {
+					break;
+				}
+				string name=System.Text.Encoding.UTF8.GetString(principals,offset,length);
+				if(string.Equals(name,host,StringComparison.OrdinalIgnoreCase)) {
+					return true;
+				}
+				offset+=length;
+			}
+			return false;
+		}
 		protected internal System.Collections.Hashtable ParseSignedHostKey(byte[] certBlob) {
 			System.Collections.Hashtable result=
 				new System.Collections.Hashtable();
@@ -1199,6 +1216,10 @@ namespace SshTransport {
 					Log("The server host key certificate is not a host certificate.");
 					CollectionUtil.n(result,"Result","False");
 				}
+				else if(principals.Length>0&&!PrincipalsContain(principals,GetConnectionString())) {
+					Log("The server host key certificate is not valid for this host.");
+					CollectionUtil.n(result,"Result","False");
+				}
 				else {
 					int signedLength=reader.i();
 					reader.y();
@@ -1207,11 +1228,13 @@ namespace SshTransport {
 					keyReader=new SshPacket(signatureBlob);
 					string signatureType=keyReader.xy();
 					byte[] signature=keyReader.xr();
+					string hashName=ByteUtil.JS(signatureType,"rsa-sha2-512")?"SHA512":
+						ByteUtil.JS(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
 					if(!CryptoUtil.S(
 							(object)new System.Security.Cryptography.
 							RSAParameters() {
 								Exponent=caExponent,Modulus=caModulus
-							},signature,signedBytes,"SHA1")) {
+							},signature,signedBytes,hashName)) {
 						Log("Failed to verify signed host key.");
 						CollectionUtil.n(result,"Result","False");
 					}
