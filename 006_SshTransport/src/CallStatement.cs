@@ -53,6 +53,7 @@ namespace SshTransport
 				results = resultParameters.V(0);
 			}
 
+			SqlTextBuilder setText = new SqlTextBuilder();
 			SqlTextBuilder callText = new SqlTextBuilder();
 			SqlTextBuilder selectText = new SqlTextBuilder();
 
@@ -89,6 +90,12 @@ namespace SshTransport
 
 				if (param.IsOutput())
 				{
+					// An INOUT value is put in its session variable before the call.
+					if (param.GetDirection() == 3)
+					{
+						setText.ed("SET @" + name + "=" + (param.NeedsQuoting() ? "'" + EscapeValue(param.GetValueText()) + "'" : param.GetValueText()) + ";");
+					}
+
 					if (selectText.G() == 0)
 					{
 						selectText.ed("SELECT");
@@ -131,6 +138,7 @@ namespace SshTransport
 			}
 
 			this.resolvedText.S();
+			this.resolvedText.ed(setText.V());
 			this.resolvedText.ed(callText.V());
 			this.resolvedText.ed(selectText.V());
 		}

@@ -1569,7 +1569,9 @@ namespace SshTransport
 							}
 						}
 
-						ms.O(info.GetName(), fieldType, val);
+						// An INOUT parameter (direction 3) keeps its direction, so the call passes its
+						// value in and reads it back.
+						ms.O(info.GetName(), fieldType, val, info.GetDirection());
 					}
 				}
 			}

@@ -97,7 +97,7 @@ namespace SshTransport
 
 		public bool IsOutput()
 		{
-			return direction == 2;
+			return direction == 2 || direction == 3;
 		}
 
 		public bool NeedsQuoting()

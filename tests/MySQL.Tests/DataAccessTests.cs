@@ -129,6 +129,25 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AnInoutParameterTakesItsValueInAndGivesTheNewOneBack()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(INOUT b INT) SET b = b * 2");
+            try
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("b", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.INPUT_OUTPUT, 21));
+                IResultSet result = handle.ExecuteQuery(4, "EXEC " + procedure, values, 0);
+
+                Assert.Equal(42, Convert.ToInt32(((ISPResultSet)result).GetOutputValue("b", ColumnInfo.DATA_TYPE_INTEGER)));
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void GetSchemaListsTheTableAndItsColumns()
         {
             DataTable tables = handle.GetSchema("Tables", new string[] { null, MariaDbTests.Database, table });

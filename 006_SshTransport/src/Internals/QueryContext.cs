@@ -29,6 +29,12 @@ namespace SshTransport
 			statement.AddParameter(1, fieldType, name, value);
 		}
 
+		/// <summary>Binds a value by name with the given direction (3 is input/output).</summary>
+		public void O(string name, int fieldType, string value, int kind)
+		{
+			statement.AddParameter(kind, fieldType, name, value);
+		}
+
 		public void q(string name)
 		{
 			statement.AddParameter(2, FieldType.UNDEFINED, name, null);
