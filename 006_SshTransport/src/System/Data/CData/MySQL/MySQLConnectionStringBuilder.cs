@@ -892,6 +892,7 @@ namespace System.Data.CData.MySQL {
     /// wrongly reset value, or mark a default as changed.
     /// </summary>
     public override void Clear() {
+      base.Clear();
       _Characterset = "";
       _ConnectionLifeTime = "0";
       _Database = "";
@@ -1724,7 +1725,9 @@ namespace System.Data.CData.MySQL {
       else if (key.StartsWith("_persist_"))
       {
         // Reached only for names starting with "_persist_" that are not in the provider list.
-        UndocumentedProperties.Add(key, Convert.ToString(value));
+        string persisted;
+        UndocumentedProperties.TryGetValue(key, out persisted);
+        value = persisted;
         return true;
       }
         
