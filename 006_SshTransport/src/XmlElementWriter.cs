@@ -74,6 +74,7 @@ namespace SshTransport
 		private bool useElementColumns;
 		private bool matchAttributeFilters;
 		private bool pendingMerged;
+		private int mergedRows;
 		private NameMap columnKeys;
 		protected internal pRg writerFactory;
 		internal nsg indexFormatter;
@@ -173,7 +174,7 @@ namespace SshTransport
 			{
 				return;
 			}
-			for (var i = 0; i < pendingNodes.K(); i++)
+			for (var i = mergedRows; i < pendingNodes.K(); i++)
 			{
 				var keys = pendingValues.f();
 				while (keys.hW())
@@ -310,6 +311,7 @@ namespace SshTransport
 			{
 				pendingNodes.Clear();
 				pendingMerged = false;
+				mergedRows = retainLastObject ? 1 : 0;
 				if (retainLastObject)
 				{
 					pendingNodes.Add(lastObject);
