@@ -135,7 +135,7 @@ internal class DelimitedDataAccess : IDataAccess
     if (o.GetCreateTable()!=null) {
       createTable(o.GetCreateTable());
     }
-    else if (o.GetInsert()!=null && _query!=null) {
+    else if (o.GetInsert()!=null) {
       insertRow(parameters);
     }
     // Every statement, whether or not it wrote a line, answers with the same one-column empty
