@@ -137,6 +137,8 @@ namespace RssDataProvider
                                 resultsStream = (ResponseStream)c0.OpenLocation(url, "r", false);
                                 byte[] buffer = new byte[10240];
                                 int bytesRead = 0;
+                                System.Text.Decoder chunkDecoder = null;
+                                string pendingBase64 = "";
 
                                 // Reads in 10240-byte chunks until end of stream or until Cancel
                                 // sets stopped.
@@ -152,14 +154,34 @@ namespace RssDataProvider
                                             charset = DetectXmlEncoding(buffer);
                                         }
                                     }
-                                    resultsText = new StringBuilder(Encoding.GetEncoding(charset).GetString(buffer, 0, bytesRead));
-                                    // In streaming mode only BASE64 is decoded, and each chunk is
-                                    // decoded separately.
+                                    if (chunkDecoder == null)
+                                    {
+                                        chunkDecoder = Encoding.GetEncoding(charset).GetDecoder();
+                                    }
+                                    char[] chunkChars = new char[chunkDecoder.GetCharCount(buffer, 0, bytesRead)];
+                                    int charCount = chunkDecoder.GetChars(buffer, 0, bytesRead, chunkChars, 0);
+                                    resultsText = new StringBuilder(new string(chunkChars, 0, charCount));
+                                    // In streaming mode only BASE64 is decoded, in whole groups of
+                                    // four characters carried across chunks.
                                     if (this.encodingMode.Equals("BASE64"))
                                     {
-                                        resultsText = new StringBuilder(StringUtil2.DecodeBase64(resultsText.ToString()));
+                                        StringBuilder b64 = new StringBuilder(pendingBase64);
+                                        foreach (char ch in resultsText.ToString())
+                                        {
+                                            if (!char.IsWhiteSpace(ch))
+                                            {
+                                                b64.Append(ch);
+                                            }
+                                        }
+                                        int whole = b64.Length - (b64.Length % 4);
+                                        pendingBase64 = b64.ToString(whole, b64.Length - whole);
+                                        resultsText = new StringBuilder(StringUtil2.DecodeBase64(b64.ToString(0, whole)));
                                     }
                                     WriteText(resultsText.ToString());
+                                }
+                                if (pendingBase64.Length > 0)
+                                {
+                                    WriteText(StringUtil2.DecodeBase64(pendingBase64));
                                 }
                                 FlushWriter();
                             }

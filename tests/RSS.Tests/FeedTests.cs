@@ -268,6 +268,30 @@ namespace RSS.Tests
             }
         }
 
+        /// <summary>A feed file is read in chunks of 10240 bytes: a character whose bytes a chunk's end splits stays whole.</summary>
+        [Fact]
+        public void FeedFileWithACharacterAcrossTheChunkBoundaryKeepsItsText()
+        {
+            string head = "<?xml version=\"1.0\" encoding=\"utf-8\"?><rss version=\"2.0\"><channel><title>Umlauts</title><item><title>Long</title><description>";
+            // Each ü is two bytes, the first of them at an odd distance from byte 10240.
+            head = head.Replace("<description>", (10240 - head.Length) % 2 == 0 ? " <description>" : "<description>");
+            string text = new string('\u00fc', 6000);
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "rss-chunks-" + Guid.NewGuid().ToString("N") + ".rss");
+            System.IO.File.WriteAllText(file, head + text + "</description></item></channel></rss>", new System.Text.UTF8Encoding(false));
+            try
+            {
+                using (RSSConnection connection = Open("uri=" + file))
+                {
+                    DataTable data = ReadFirstView(connection);
+                    Assert.Equal(text, Assert.Single(data.Rows.Cast<DataRow>())["Description"]);
+                }
+            }
+            finally
+            {
+                System.IO.File.Delete(file);
+            }
+        }
+
         [Fact]
         public void FeedThatIsNotFoundFailsTheSchemaRead()
         {
