@@ -446,7 +446,7 @@ namespace RssDataProvider
                 rowOutput.u(b, e);
                 return true;
             }
-            text = pendingValue;
+            text = e;
             if ((useAliases && aliasMap.ContainsKey(text)))
             {
                 text = (string)aliasMap.T(text);
