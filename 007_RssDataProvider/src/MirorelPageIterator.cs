@@ -27,9 +27,10 @@ sealed internal class MirorelPageIterator: PageIteratorBase {
     }
 
     public override void Prepare() {
-        // The slot is taken before the result set is built and is handed back only in the finally
-        // of ReadPages, so Prepare must always be followed by ReadPages.
+        // The slot is taken before the result set is built and is handed back in the finally of
+        // ReadPages, or at once if Prepare fails, so a successful Prepare must be followed by ReadPages.
         key = AcquireSemaphoreNum(_connection, queryId);
+        try {
 
         ProviderInfo sqlStatement = null;
         ColumnMap params0 = null;
@@ -59,6 +60,10 @@ sealed internal class MirorelPageIterator: PageIteratorBase {
             if( listener is PageObserver) {
                 rs.setResultSetClient((PageObserver) listener);
             }
+        }
+        } catch {
+            ReleaseSemaphoreNum(_connection, queryId, key);
+            throw;
         }
     }
 
@@ -233,7 +238,7 @@ sealed internal class MirorelPageIterator: PageIteratorBase {
             while(keys.MoveNext()) {
                 string semaphoreName = (string) keys.GetCurrent();
 
-                if(semaphoreName.StartsWith(userconnection+":") == true) {
+                if(semaphoreName == userconnection) {
                     PageSlotPool iter_nums = pools.Get(semaphoreName);
 
                     iter_nums.Reset();
