@@ -388,7 +388,7 @@ namespace RssDataProvider {
                 if (index >= 0) {
                     string head = text.Substring(0, index);
                     string tail = this.ReplaceWildcard(text.Substring(index + 2), wildcard, replacement);
-                    result = head + wildcard + tail;
+                    result = head.Replace(wildcard, replacement) + wildcard + tail;
                 } else {
                     result = text.Replace(wildcard, replacement);
                 }
