@@ -423,8 +423,8 @@ namespace System.Data.CData.RSS {
 		/// </summary>
 		public override void Clear() {
 			// These defaults must stay equal to the Remove branches and the DefaultValue
-			// attributes on the properties. Only the fields are reset here; entries held in the
-			// base dictionary are not removed by this method.
+			// attributes on the properties. The entries held in the base dictionary are removed too.
+			base.Clear();
 			_AuthScheme = "NONE";
 			_AuthToken = "";
 			_AutoCache = false;
@@ -926,7 +926,7 @@ namespace System.Data.CData.RSS {
 			// with the value of the out parameter at that point, which has already been set to
 			// null.
 			if (key.StartsWith("_persist_")) { 
-	                UndocumentedProperties.Add(key, Convert.ToString(value)); 
+	                UndocumentedProperties[key] = Convert.ToString(value); 
 	                return true; 
 	            }
 			return false;
