@@ -90,7 +90,7 @@ internal class ViewFilteringDataAccess : ProxyIDataAccess
 
   public override IResultSet ExecuteQuery(SQLQuery q, QueryParameterCollection parameters, int pageSize) {
     // Rewrites the parsed statement in place; when a view was found the rewritten query runs here
-    // and the caller's parameters are not passed on.
+    // with the caller's parameters.
     bool processView = new NestedQueryModifier().ModifyQuery(_views, q.GetQuery());
     if (processView) {
       QueryExecutor qry = new QueryExecutor();
@@ -98,7 +98,7 @@ internal class ViewFilteringDataAccess : ProxyIDataAccess
       qry.SetQuery(q.GetQuery());
       qry.SetMode(1);
       qry.Prepare();
-      IResultSet ret = qry.Execute(new QueryParameterCollection());
+      IResultSet ret = qry.Execute(parameters);
       return ret;
     }
     return base.ExecuteQuery(q, parameters, pageSize);
