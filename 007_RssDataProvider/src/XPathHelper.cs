@@ -156,12 +156,12 @@ namespace RssDataProvider
                                 if (m)
                                 {
                                     b.US(y = "/[1]/");
-                                    v = r.k(1);
+                                    v = r.E() > 1 ? r.k(1) : null;
                                     // The parsed path starts with an empty root node and then the
                                     // first real step. A plain "[1]" step is taken as given; any
                                     // other step must pass MatchesNode against the root, or the
                                     // result is empty.
-                                    if ((v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.E() > 0)) && !MatchesNode(b, y, v))
+                                    if (v != null && (v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.E() > 0)) && !MatchesNode(b, y, v))
                                     {
                                         return g;
                                     }
@@ -199,13 +199,12 @@ namespace RssDataProvider
                                         }
                                     }
                                 }
-                                // A trailing slash adds an empty-named step. MatchesNode does not
-                                // accept it by name, so that level matches only elements whose
-                                // name is empty.
+                                // A trailing slash adds an unnamed step. MatchesNode treats a
+                                // null name as a wildcard, so every child at that level matches.
                                 if (k.EndsWith("/"))
                                 {
                                     ab = new XPathNode();
-                                    ab.Name = "";
+                                    ab.Name = null;
                                     r.Add(ab);
                                 }
                                 ad = new StringList<string>();
