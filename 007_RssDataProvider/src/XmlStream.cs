@@ -87,6 +87,7 @@ namespace RssDataProvider
 			 if (inputPath.k() == 0)
 			 {
 				xpath.Add("/");
+				handledBefore = true;
 			 }
 			 else
 			 {
