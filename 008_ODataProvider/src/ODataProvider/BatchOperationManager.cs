@@ -72,6 +72,7 @@ namespace ODataProvider
             if (update != null)
             {
                 SqlStatement statement2 = null;
+                int removedCount = 0;
                 columns = update.GetColumns();
                 for (int num = 0; num < columns.Size(); num++)
                 {
@@ -115,9 +116,8 @@ namespace ODataProvider
                             continue;
                         }
                     }
-                    // The update options are passed even on the insert path, so the insert options
-                    // only decide whether adjusting happens at all.
-                    object obj2 = this.AdjustValue(originalValue, this.updateOptions);
+                    // The options of the chosen statement kind decide how values are adjusted.
+                    object obj2 = this.AdjustValue(originalValue, (update == a.GetUpdate()) ? this.updateOptions : this.insertOptions);
                     if (obj2 != originalValue)
                     {
                         // The statement is cloned lazily, only on the first changed value, so
@@ -132,6 +132,7 @@ namespace ODataProvider
                             // lists stay aligned.
                             statement2.GetParameterList().Remove((SqlValueExpression) column.GetValueExpr());
                             statement2.GetColumns().Remove(column);
+                            removedCount++;
                         }
                         else if (column.IsValueParameter())
                         {
@@ -153,9 +154,9 @@ namespace ODataProvider
                                 // matching constant, so it is left as it was.
                                 continue;
                             }
-                            // Set(num) uses the index from the original list, which relies on no
-                            // column having been removed from the clone before this point.
-                            statement2.GetColumns().Set(num, new SqlGeneralColumn(column.GetColumnName(), column.GetAlias(), new SqlValueExpression(replacement)));
+                            // The index in the clone is shifted by the columns already removed
+                            // from it before this point.
+                            statement2.GetColumns().Set(num - removedCount, new SqlGeneralColumn(column.GetColumnName(), column.GetAlias(), new SqlValueExpression(replacement)));
                         }
                     }
                 }
