@@ -45,7 +45,7 @@ namespace ODataProvider
 				posx = ByteBuffer2.a(buffer, boundary, posx, length);
 				// In delimiter mode, a match only counts when the next byte is "-", a line break,
 				// a space or a tab. This stops "--abc" from matching inside "--abcd".
-				if (requireDelimiter && posx != - 1 && buffer.Length > posx + boundary.Length)
+				if (requireDelimiter && posx != - 1 && length > posx + boundary.Length)
 				{
 					byte b = buffer[posx + boundary.Length];
 					if (b != '-' && b != '\r' && b != '\n' && b != ' ' && b != '\t')
@@ -157,7 +157,7 @@ namespace ODataProvider
 				// consumed and the search moves to the next occurrence.
 				result = - 2;
 			}
-			else if (position == refillMark)
+			else if (position >= refillMark)
 			{
 				Refill();
 				FindBoundary();
