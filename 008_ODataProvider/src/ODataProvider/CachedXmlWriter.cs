@@ -130,9 +130,9 @@ namespace ODataProvider {
        }
       }
       if (hasIndexSuffix) {
-       // The index comes from the second-to-top stack entry, i.e. the position of the parent
-       // element, e.g. plain "a/b" with 2 there gives "a/b[2]".
-       string indexed=plain+"["+pathStack.Get(pathStack.Count()-2)+"]";
+       // The index comes from the current stack entry, i.e. the position of this element,
+       // e.g. plain "a/b" with 2 there gives "a/b[2]".
+       string indexed=plain+"["+pathStack.CurrentIndex()+"]";
        if (aggregatePaths.ContainsKey(indexed)) {
         if (writer.IsEmpty()||!writer.Contains(indexed)) {
          writer.Add(indexed);
