@@ -60,6 +60,13 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void ALikeWithAWildcardInsideStaysLocal()
+        {
+            // Sent as BeginsWith "We", the server would drop "Write me".
+            Assert.Equal("", Caml("SELECT * FROM Tasks WHERE Title LIKE 'W%e%'"));
+        }
+
+        [Fact]
         public void ServerFaultBecomesTheErrorWithItsDetail()
         {
             using (LocalSharePointServer server = new LocalSharePointServer())

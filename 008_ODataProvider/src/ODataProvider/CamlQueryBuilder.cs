@@ -167,6 +167,10 @@ namespace ODataProvider
                         return null;
                     }
                     string pattern = value.GetValueAsString("");
+                    if (pattern.Trim('%').Contains("%"))
+                    {
+                        return null;
+                    }
                     if (pattern.StartsWith("%") && pattern.EndsWith("%"))
                     {
                         return "Contains";

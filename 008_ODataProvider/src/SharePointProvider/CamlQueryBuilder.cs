@@ -250,7 +250,8 @@ namespace SharePointProvider
                 case ComparisonType.LIKE:
                     SqlValue value;
                     value = GetValue(criteria);
-                    skip = value == null;
+                    // A % inside the pattern, e.g. 'a%b%', has no CAML form either.
+                    skip = value == null || value.GetValueAsString("").Trim('%').Contains("%");
 
                     if (!skip)
                     {
