@@ -56,6 +56,7 @@ namespace ODataProvider
                         }
                     }
                     i(expression);
+                    return false;
                 }
                 else
                 {
