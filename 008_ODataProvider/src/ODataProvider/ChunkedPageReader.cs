@@ -48,6 +48,9 @@ internal class ChunkedPageReader : ILinkSink, IParallelPageSource {
 		while ( true ) {
 			bgx = buffer.r(r5);
 			if (bgx == null) {
+				if (error != null) {
+					throw error;
+				}
 				// When the buffer is empty and every job has finished, the pool is shut down and
 				// no more pages are returned.
 				if (completedJobs == jobs.G()) {
