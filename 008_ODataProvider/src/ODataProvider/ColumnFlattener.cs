@@ -215,29 +215,32 @@ namespace ODataProvider
 				}
 				else
 				{
-					string str1 = CurrentPath();
-					string str2 = name;
-					// On a name clash, one more parent path segment is prefixed per pass. For
-					// example, with current path "/a/b" and name "id", the candidate becomes
-					// "b.id".
-					while (str1.IndexOf('/') > - 1 && columns.ContainsKey(str2))
+					lock (columns)
 					{
-						int num = str1.LastIndexOf('/');
-						str1 = TextHelper.a(str1, 0, num);
-						str2 = SanitizePath(CurrentPath().Substring(num + 1), this.separator) + this.separator + name;
-						if (lowerCase)
+						string str1 = CurrentPath();
+						string str2 = name;
+						// On a name clash, one more parent path segment is prefixed per pass. For
+						// example, with current path "/a/b" and name "id", the candidate becomes
+						// "b.id".
+						while (str1.IndexOf('/') > - 1 && columns.ContainsKey(str2))
 						{
-							name = name.ToLower();
+							int num = str1.LastIndexOf('/');
+							str1 = TextHelper.a(str1, 0, num);
+							str2 = SanitizePath(CurrentPath().Substring(num + 1), this.separator) + this.separator + name;
+							if (lowerCase)
+							{
+								name = name.ToLower();
+							}
 						}
+						name = str2;
+						index = columns.e();
+						if (index > columnIndexes.q() && columns.ContainsKey(str2))
+						{
+							index = (int)columns.r(str2);
+						}
+						StoreIndex(key, index);
+						StoreColumn(name, index);
 					}
-					name = str2;
-					index = columns.e();
-					if (index > columnIndexes.q() && columns.ContainsKey(str2))
-					{
-						index = (int)columns.r(str2);
-					}
-					StoreIndex(key, index);
-					StoreColumn(name, index);
 				}
 				// Hitting this limit usually means the path matched far more distinct keys than
 				// intended.
