@@ -274,7 +274,7 @@ namespace ODataProvider
             // digits fit in the remaining length; once they no longer fit, it drops another
             // character and starts again.
             var shortened = TextHelper.a(normalized, 0, normalized.Length - 1);
-            int available = maximumLength - shortened.Length;
+            int available = maximumLength > 0 ? maximumLength - shortened.Length : int.MaxValue;
             int num = 0;
             while (true)
             {
