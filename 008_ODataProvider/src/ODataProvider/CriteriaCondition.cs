@@ -200,7 +200,7 @@ namespace ODataProvider
                 string result;
                 if ((index >= 0))
                 {
-                    string head = TextHelper.Substring(text, 0, index);
+                    string head = TextHelper.Substring(text, 0, index).Replace(wildcard, replacement);
                     // Skips the two characters of the escape sequence and recurses on the
                     // remainder.
                     string tail = ReplaceUnescaped(TextHelper.Substring(text, (index + 2)), wildcard, replacement);
