@@ -26,8 +26,8 @@ namespace ODataProvider
 		protected internal override int UR(IDataMetadata metadata, SqlStatement statement)
 		{
 			// A DELETE with no criteria returns 0 affected rows without reaching the base
-			// execution when SupportDeleteAll is on.
-			if (t.GetStatement().GetCriteria() == null && ConfigAccess.v.GetConfigAsBoolean(DbOptions.SupportDeleteAll, false) == true)
+			// execution when SupportDeleteAll is set off; unset, it runs.
+			if (t.GetStatement().GetCriteria() == null && ConfigAccess.v.GetConfigAsBoolean(DbOptions.SupportDeleteAll, true) == false)
 			{
 				return 0;
 			}
