@@ -147,7 +147,7 @@ namespace ODataProvider {
                             while (keyEnumerator.Dn()) {
                                 string internalName = (string)keyEnumerator.DS();
                                 string columnName = (string)keyColumns.r(internalName);
-                                keyValues.s(columnName, row.Dk(columnName));
+                                keyValues.s(internalName, row.Dk(columnName));
                             }
 
                             keyValuesList.Add(keyValues);
