@@ -28,6 +28,8 @@ namespace ODataProvider {
         }
 
         public void AddValue(CriteriaValue val) {
+            if (cic && !val.CU())
+                val = new EvaluatedResult(QueryContext.SettingsFor(false).Jw(val.Cx()));
             bool tmp = ContainsValue(val);
             if (!tmp)
                 EA(val, stub);
