@@ -677,8 +677,8 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 		}
 		av = !d.EndsWith("/");
 		if(!av){
-			// This drops the last two characters, not only the trailing "/".
-			d = TextHelper.a(d, 0, d.Length - 2);
+			// This drops only the trailing "/".
+			d = TextHelper.a(d, 0, d.Length - 1);
 		}
 		av = !v.StartsWith("/");
 		if(!av){

@@ -1123,9 +1123,8 @@ namespace SharePointProvider
 				
 				if (originalXpathExpression.EndsWith("/"))
 				{
-					// Drops the last two characters, so both the slash and the character before it
-					// are removed.
-					originalXpathExpression = StringHelper.k(originalXpathExpression, 0, originalXpathExpression.Length - 2);
+					// Drops only the trailing "/".
+					originalXpathExpression = StringHelper.k(originalXpathExpression, 0, originalXpathExpression.Length - 1);
 				}
 				if (xpathExpressionLeafNode.StartsWith("/"))
 				{
