@@ -11,6 +11,7 @@ namespace ODataProvider {
 		private EventDispatcher dispatcher = null;
 		private EventQueue queue = null;
 		private Thread worker = null;
+		private bool published = false;
 		public EventPublisher(ScriptHost host) {
 			this.Host = host;
 			queue = new EventQueue();
@@ -24,6 +25,28 @@ namespace ODataProvider {
 				dispatcher.StopRequested = true;
 			} finally {
 				Monitor.Exit(queue);
+			}
+		}
+
+		private void RunDispatcher() {
+			bool again = true;
+			while (again) {
+				Monitor.Enter(queue);
+				try {
+					published = false;
+				} finally {
+					Monitor.Exit(queue);
+				}
+				dispatcher.ProcessEvents();
+				Monitor.Enter(queue);
+				try {
+					again = published;
+					if (!again && worker == Thread.CurrentThread) {
+						worker = null;
+					}
+				} finally {
+					Monitor.Exit(queue);
+				}
 			}
 		}
 
@@ -52,12 +75,13 @@ namespace ODataProvider {
 					Monitor.Enter(queue);
 					try {
 						queue.Add(entry);
+						published = true;
 						// A worker is started if none exists or the last one has exited after
 						// going idle; this check runs under the lock so only one worker is
 						// started.
 						o = worker != null && worker.IsAlive;
 						if (!o) {
-							worker = new Thread(dispatcher.ProcessEvents);
+							worker = new Thread(RunDispatcher);
 							worker.IsBackground = true;
 							worker.Start();
 						}
