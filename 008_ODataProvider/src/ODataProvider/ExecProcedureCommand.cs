@@ -55,9 +55,9 @@ namespace ODataProvider
                     {
                         value2 = current.GetValueExpr().Evaluate();
                     }
-                    // A column without a value expression leaves value2 null, so this check needs
-                    // every literal column to carry an expression.
-                    if (value2.GetValueType() == SqlValueType.NULL)
+                    // A column without a value expression leaves value2 null, which binds a null
+                    // value just as a NULL literal does.
+                    if (value2 == null || value2.GetValueType() == SqlValueType.NULL)
                     {
                         value = null;
                     }
