@@ -257,8 +257,8 @@ namespace ODataProvider {
 				SqlOperationExpression operation = (SqlOperationExpression)expr;
 				SqlExpression left = operation.GetLeft();
 				// Column and operator operands are replaced by their current values so the
-				// operation can run on literals. The left operand keeps string, bool and number
-				// types, but the right operand is always passed as a string.
+				// operation can run on literals. Both operands keep string, bool and number
+				// types.
 				if (left is SqlColumn || left is SqlOperationExpression) {
 					object value = EvaluateArgument(evaluator.arguments.Get(0), row, resolver);
 					if (value == null) {
@@ -277,8 +277,12 @@ namespace ODataProvider {
 					object value = EvaluateArgument(evaluator.arguments.Get(1), row, resolver);
 					if (value == null) {
 						right = new SqlValueExpression(SqlValue.GetNullValueInstance());
-					} else {
+					} else if (value is string) {
 						right = new SqlValueExpression(SqlValueType.STRING, value.ToString());
+					} else if (value is bool) {
+						right = new SqlValueExpression(SqlValueType.BOOLEAN, value.ToString());
+					} else {
+						right = new SqlValueExpression(SqlValueType.NUMBER, value.ToString());
 					}
 				}
 
