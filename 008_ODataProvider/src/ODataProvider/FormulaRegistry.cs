@@ -118,15 +118,15 @@ namespace ODataProvider {
 
 							SqlFormulaColumn formula;
 							// Operation columns are wrapped as an EXPR function with the whole
-							// expression as its single parameter. Only the root is registered
-							// here, so nested parts are not built as arguments.
+							// expression as its single parameter. It is cloned and registered like
+							// a formula, so nested parts are built as arguments.
 							if (!StringHelper.IsNullOrEmpty(alias)) {
 								formula = new SqlFormulaColumn("EXPR", alias, parameters);
 							} else {
 								formula = new SqlFormulaColumn("EXPR", parameters);
 							}
 
-							formulas.Put(formula.GetAlias().ToUpper(), FormulaEvaluator.Create(this.connection, statement, formula, tableName, resolver, name));
+							CreateFormulaEvaluator(FormulaEvaluator.Create(this.connection, statement, formula, tableName, resolver, name), formula, formulas);
 						} else {
 							throw ErrorFactory2.CreateException("Invalid column name '{0}'.", column.GetColumnName());
 						}
