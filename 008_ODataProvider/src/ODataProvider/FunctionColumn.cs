@@ -1,5 +1,6 @@
 namespace ODataProvider {
 using System;
+using System.Collections.Generic;
 using EvdeFen.Sql;
 
 
@@ -17,8 +18,7 @@ internal sealed class FunctionColumn : FormulaColumnBase {
     }
 
     protected override ColumnInfo CreateColumnInfo(BindContext a) {
-        IFunctionArg[] b = new IFunctionArg[GetChildren().GetCount()];
-        int c = 0;
+        List<IFunctionArg> b = new List<IFunctionArg>();
         foreach (ConditionNode e in GetChildren()) {
             e.BindColumn(a);
             int g = 0;
@@ -44,10 +44,10 @@ internal sealed class FunctionColumn : FormulaColumnBase {
                 }
                 
                 g++;
-                b[c++] = new FunctionArgument(n, p);
+                b.Add(new FunctionArgument(n, p));
             }
         }
-        IFunctionArg u = function.Prepare(b);
+        IFunctionArg u = function.Prepare(b.ToArray());
         bool v = u.GetDynamicBinding() != null;
         ColumnInfo w;
         if (v) {
