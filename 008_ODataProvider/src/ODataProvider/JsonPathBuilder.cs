@@ -49,6 +49,7 @@ namespace ODataProvider {
 					// segment.
 					if (i == parts.Length - 1 && parts[i].IndexOf('[') > 0) {
 						int bracket = parts[i].IndexOf('[');
+						colon = part.IndexOf(':', 0, bracket);
 						path = path + "/" + TextHelper.a(part, colon + 1, bracket);
 						string predicate = StringHelper.jn(TextHelper.a(part, bracket), "\\s+|&quot;", "");
 						path += predicate;
