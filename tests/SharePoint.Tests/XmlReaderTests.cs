@@ -56,6 +56,18 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void AColumnPathWhosePredicateValueHasAColonMapsTheElement()
+        {
+            NameValueStore columns = new NameValueStore();
+            columns["/items/item/time[@zone=UTC+01:00]"] = "Local";
+            XmlItemReader reader = new XmlItemReader(new CommandArguments());
+            reader.SetRootPath(columns, "/items/item", false);
+            reader.FeedString("<items><item><time zone=\"UTC+01:00\">10:30</time></item></items>");
+
+            Assert.Equal("10:30", Assert.Single(reader.GetItems()).Dk("Local"));
+        }
+
+        [Fact]
         public void AnAtomFeedKeepsItsNextLink()
         {
             AtomFeedReader reader = new AtomFeedReader(new CommandArguments());

@@ -502,6 +502,7 @@ namespace ODataProvider {
 					// attributes.
 					if (index == segments.Length - 1 && segments[index].IndexOf('[') > 0) {
 						int bracket = segments[index].IndexOf('[');
+						colon = segment.IndexOf(':', 0, bracket);
 						path = path + "/" + TextHelper.a(segment, colon+1, bracket);
 						string predicate = StringHelper.jn(TextHelper.a(segment, bracket), "\\s+|&quot;", "");
 						path += predicate;
@@ -645,12 +646,6 @@ namespace ODataProvider {
 			// Batching needs both a sink and a positive batch size. Otherwise each item is sent on
 			// its own or created directly.
 			bool batched = itemSink != null && batchSize > 0;
-			ApplyPendingValues();
-			NameValueStore indexes = GetColumnIndexes();
-
-			if (batched) {
-				pendingItems = new ValueList<BuilderState>();
-			}
 			object lastRow = null;
 			int rowCount = resultRows.F();
 			// With no rows, there is nothing to keep back.
@@ -660,6 +655,14 @@ namespace ODataProvider {
 			if (keepLast) {
 				lastRow = resultRows.vS(resultRows.F() - 1);
 				rowCount--;
+				// The held-back row receives the pending values with the next batch, not this one.
+				resultRows.vf(rowCount);
+			}
+			ApplyPendingValues();
+			NameValueStore indexes = GetColumnIndexes();
+
+			if (batched) {
+				pendingItems = new ValueList<BuilderState>();
 			}
 
 			for (int row = 0; row < rowCount; row++) {
@@ -990,7 +993,7 @@ namespace ODataProvider {
 						attributeMarks.Clear();
 						attributeMarks.Add(wrapperPath.X());
 						wrapperPath.vQ("/").vQ(useNamespacePrefix ? currentPrefix + ":" : "").vQ(localName);
-						TrackOccurrence(localName);
+						if (!useIndexedPath) TrackOccurrence(localName);
 						if(outputFormat == XmlOutput) {
 							if(jsonObject == null) {
 								jsonObject = new JsonObjectBuilder();
@@ -1236,6 +1239,10 @@ namespace ODataProvider {
 									if (pending.vS(cell) != null) {
 										object existing = row.vS(cell);
 										if (existing is EventQueue) {
+											EventQueue copy = new EventQueue();
+											copy.vv((EventQueue) existing);
+											row.h(copy, cell);
+											existing = copy;
 											if (pending.vS(cell) is EventQueue) {
 												((EventQueue) existing).vv((EventQueue) pending.vS(cell));
 											} else {
