@@ -417,11 +417,11 @@ namespace ceo190K {
           if (AL.fM(qm.x)) {
             sb.lq("Select * From Dummy {4}");
           } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
-            sb.lq("Select * From Dummy WHERE {0}.{1} IN ('").lq(i.GetConnectionProperty(qm.A).Replace("'", "''")).lq("')");
+            sb.lq("Select * From Dummy WHERE {0}.{1} IN ('").lq(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).lq("')");
           } else if (qm.i != null && qm.i.Length > 0) {
             sb.lq("Select * From Dummy WHERE {0}.{1} IN (");
             for (int index = 0; index < qm.i.Length; index++) {
-              sb.lq((index == 0 ? "" : ",")).lq("'" + AL.tN(qm.i[index], "").Replace("'", "''") + "'");
+              sb.lq((index == 0 ? "" : ",")).lq("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
 
             }
             sb.lq(")");
