@@ -181,6 +181,7 @@ namespace FacebookConnector
 						if (index == segments.Length - 1 && segments[index].IndexOf('[') > 0)
 						{
 							bracket = segments[index].IndexOf('[');
+							colon = segment.IndexOf(':', 0, bracket);
 							// Namespace prefix up to the colon is dropped and the bracket suffix
 							// is kept apart; colon is -1 without a prefix, so the name starts at
 							// 0.
