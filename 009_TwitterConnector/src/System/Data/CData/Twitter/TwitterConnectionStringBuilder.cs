@@ -1108,6 +1108,7 @@ foreach(string prop in ProviderUndocumentedPropertyList)
         /// Resets all properties to their default values.
         /// </summary>
         public override void Clear() {
+base.Clear();
 // These defaults match the DefaultValue attributes on the properties and the values restored in
 // Remove. Change all three together, or the property grid will mark the wrong values as modified.
 _AccountId = "";
@@ -1915,7 +1916,7 @@ if(ProviderUndocumentedPropertyList.Contains(key))
             }
             else if(key.StartsWith("_persist_"))
             {
-              UndocumentedProperties.Add(key, Convert.ToString(value));
+              UndocumentedProperties[key] = Convert.ToString(value);
               return true;
             }
             // A false return makes the indexer getter throw instead of returning null.
