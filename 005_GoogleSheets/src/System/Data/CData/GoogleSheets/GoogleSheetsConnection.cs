@@ -636,11 +636,11 @@ namespace System.Data.CData.GoogleSheets {
     /// </summary>
     /// <param name="schemaDefinition"></param>
     public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
-      // This needs a handle to exist already. Passing null clears the definition on the handle.
+      // DataConnection builds the handle when there is none yet. Passing null clears the definition on the handle.
       if (schemaDefinition != null) {
-        connectionHandle.SchemaDefinitionImpl(new SchemaDefinitionAdapter(schemaDefinition));
+        DataConnection.SchemaDefinitionImpl(new SchemaDefinitionAdapter(schemaDefinition));
       } else {
-        connectionHandle.SchemaDefinitionImpl(null);
+        DataConnection.SchemaDefinitionImpl(null);
       }
     }
 
