@@ -88,6 +88,7 @@ namespace RssDataProvider
 							if (i == pathParts.Length - 1 && pathParts[i].IndexOf('[') > 0)
 							{
 								int arrayidx = pathParts[i].IndexOf('[');
+								idx = ns.IndexOf(':', 0, arrayidx);
 								path = path + "/" + StringHelper.D(ns, idx + 1, arrayidx);
 								string attr = JsonText.td(StringHelper.o(ns, arrayidx), "\\s+|&quot;", "");
 								path += attr;
