@@ -22,6 +22,23 @@ namespace GoogleCalendar.Tests
             }
         }
 
+        /// <summary>A connection string read once and then replaced: the connection test takes the new string's token.</summary>
+        [Fact]
+        public void ANewConnectionStringReplacesTheOneReadBefore()
+        {
+            using (LocalGoogleServer server = new LocalGoogleServer(target =>
+                target == "/calendar/v3/colors" ? "{\"kind\":\"calendar#colors\",\"calendar\":{},\"event\":{}}" : null))
+            using (GoogleCalendarConnection connection = new GoogleCalendarConnection("OAuth Access Token=old-token"))
+            {
+                Assert.Contains("old-token", connection.ConnectionString);
+                connection.ConnectionString =
+                    "OAuth Access Token=new-token;Proxy Server=127.0.0.1;Proxy Port=" + server.Port + ";SSL Server Cert=" + server.Thumbprint;
+                connection.TestConnection();
+
+                Assert.Equal(new[] { "Bearer new-token" }, server.Authorizations.ToArray());
+            }
+        }
+
         /// <summary>
         /// With InitiateOAuth=REFRESH and no access token, the connection exchanges its refresh token
         /// for one before it asks the service, and keeps both at OAuthSettingsLocation.

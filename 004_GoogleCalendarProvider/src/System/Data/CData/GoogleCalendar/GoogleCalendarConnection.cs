@@ -187,6 +187,7 @@ public class GoogleCalendarConnection:ProviderConnection,IDbConnection,IDisposab
 			// ConnString rebuilds the builder from the new value.
 			ResetConnection();
 			rawConnectionString=value;
+			connString=null;
 		}
 	}
   internal override NativeConnection2 DataConnection{
@@ -457,12 +458,12 @@ public class GoogleCalendarConnection:ProviderConnection,IDbConnection,IDisposab
 	}
   public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
     #region Designer
-    // A null definition removes the handler. Both branches need an existing native connection.
+    // A null definition removes the handler. Both branches create the native connection if needed.
     if (schemaDefinition==null) {
-      nativeConnection.SetSchemaDefinitionHandler((SchemaDefinitionHandler)null);
+      DataConnection.SetSchemaDefinitionHandler((SchemaDefinitionHandler)null);
     }
     else{
-      nativeConnection.SetSchemaDefinitionHandler(new SchemaDefinitionAdapter(schemaDefinition));
+      DataConnection.SetSchemaDefinitionHandler(new SchemaDefinitionAdapter(schemaDefinition));
     }
     #endregion
   }
