@@ -2319,8 +2319,7 @@ namespace GoogleCalendarProvider
         }
 
         /// <summary>
-        /// Walks the whole chain of data accesses. A GetNext that throws leaves access unchanged,
-        /// and the loop would then repeat on the same node.
+        /// Walks the whole chain of data accesses. A GetNext that throws ends the walk.
         /// </summary>
         private static bool SupportsEnhancedSql(NativeConnection2 nativeConnection)
         {
@@ -2339,7 +2338,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception)
                 {
-                    // ignored
+                    access = null;
                 }
             }
 
