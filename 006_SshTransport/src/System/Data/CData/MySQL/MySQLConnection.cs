@@ -243,6 +243,7 @@ public class MySQLConnection : DataConnectionBase, System.Data.IDbConnection, ID
 		set { 
             CheckConnectionOpen();
 			this.connectionString = value;
+			connString = null;
         }
     }
 
@@ -537,9 +538,9 @@ public class MySQLConnection : DataConnectionBase, System.Data.IDbConnection, ID
 
 	public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
 			if (schemaDefinition == null) {
-				_dataConnection.SetSchemaDefinition((SchemaDefinitionBase)null);
+				DataConnection.SetSchemaDefinition((SchemaDefinitionBase)null);
 			} else {
-				_dataConnection.SetSchemaDefinition(new SchemaDefinitionAdapter(schemaDefinition));
+				DataConnection.SetSchemaDefinition(new SchemaDefinitionAdapter(schemaDefinition));
 			}
 	}
 
