@@ -64,8 +64,8 @@ namespace System.Data.CData.SharePoint {
     private ReaderQueryEventHandler _readerQueryEvent;
 
     /// <summary>
-    /// Parsed statements cached by lower-cased text, so texts differing only in letter case share
-    /// one parser entry.
+    /// Parsed statements cached by exact text, so texts differing only in letter case get separate
+    /// parser entries.
     /// </summary>
     private StringDictionary<string, global::EvdeFen.Sql.SqlParser> _sqlParsers = new StringDictionary<string, global::EvdeFen.Sql.SqlParser>();
 
@@ -694,8 +694,8 @@ namespace System.Data.CData.SharePoint {
 
     #region GetSqlParser
     internal override global::EvdeFen.Sql.SqlParser GetSqlParser(String commandText) {
-      // Lower-cased for the cache key only; the parser still receives the original text.
-      String sql = commandText.ToLower();
+      // The exact text is the cache key, so letter case is kept.
+      String sql = commandText;
       if (!_sqlParsers.ContainsKey(sql)) {
         _sqlParsers.Add(sql, global::EvdeFen.Sql.SqlParser.Parse(commandText));
       }
