@@ -131,9 +131,9 @@ namespace ODataProvider {
 
       // When none of these navigation/kind conditions hold, the query addresses a single entity,
       // so ordering, top, skip and client-side paging are all switched off.
-      if ( !( ( resolvedFromParent || isNavigation || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singelton" ) ) )
+      if ( !( ( resolvedFromParent || isNavigation || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singleton" ) ) )
           && !( !resolvedFromParent && isNavigation && StringHelper.sh( table.GetExtraInfo( "other:ParentIsSingle" ), false ) )
-          && ( !resolvedFromParent || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singelton" ) ) ) ) ) {
+          && ( !resolvedFromParent || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singleton" ) ) ) ) ) {
         ApplyOrderBy = ApplyTop = ApplySkip = UseClientSidePaging = false;
       }
 
@@ -349,7 +349,7 @@ namespace ODataProvider {
       }
 
       if ( !StringHelper.GD( args.DL( "QueryOptions" ) ) ) {
-        RequestData.AI( "customqueryoptions", RequestData.Dk( "QueryOptions" ) );
+        RequestData.AI( "customqueryoptions", args.DL( "QueryOptions" ) );
       }
 
       // A configured table href is used only when no other step has resolved the URL.
