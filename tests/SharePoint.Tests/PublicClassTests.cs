@@ -106,6 +106,24 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void ANewConnectionStringReplacesTheOneReadBefore()
+        {
+            // The string is read once (its settings are cached), then replaced: the connection
+            // opens with the settings of the new string and reads the lists of its site.
+            using (LocalSharePointServer server = TasksServer())
+            using (SharePointConnection connection = new SharePointConnection("URL=http://127.0.0.1:1/old/;"))
+            {
+                Assert.Contains("127.0.0.1:1/old/", connection.ConnectionString);
+                connection.ConnectionString = AddInConnectionString(server);
+                using (SharePointDataReader reader = Run(connection, "SELECT * FROM Lists"))
+                {
+                    Assert.True(reader.Read());
+                    Assert.Equal("Tasks", reader["Title"]);
+                }
+            }
+        }
+
+        [Fact]
         public void TheMetadataTablesDescribeTheListsAndTheirColumns()
         {
             using (LocalSharePointServer server = TasksServer())

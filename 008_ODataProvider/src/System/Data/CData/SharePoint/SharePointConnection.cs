@@ -261,9 +261,10 @@ set
         return retConnectionString;
       }
       set {
-        // The setter stores only the raw text. The cached builder is reused by ConnString until
-        // connString is null again.
+        // The setter stores the raw text and drops the cached builder, so ConnString parses the
+        // new text.
         e(); this.avl = value;
+        connString = null;
       }
     }
 
@@ -599,12 +600,12 @@ set
     }
 
     public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
-      // Passing null removes any row filter. This calls into the data connection directly, so it
-      // must already exist.
+      // Passing null removes any row filter. DataConnection creates the data connection if it
+      // does not exist yet.
       if (schemaDefinition == null) {
-        g.SetRowFilter(null);
+        DataConnection.SetRowFilter(null);
       } else {
-        g.SetRowFilter(new SharePointSchemaProvider(schemaDefinition));
+        DataConnection.SetRowFilter(new SharePointSchemaProvider(schemaDefinition));
       }
    }
 
