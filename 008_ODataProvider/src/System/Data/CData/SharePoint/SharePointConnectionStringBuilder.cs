@@ -1176,6 +1176,7 @@ namespace System.Data.CData.SharePoint {
     /// changed when it is not, or Remove restores a different value than a new builder would have.
     /// </summary>
     public override void Clear() {
+      base.Clear();
       _AuthScheme = "NTLM";
       _AutoCache = false;
       _CacheConnection = "";
@@ -2151,7 +2152,7 @@ namespace System.Data.CData.SharePoint {
         return true;
       }
       else if (key.StartsWith("_persist_")) {
-        UndocumentedProperties.Add(key, Convert.ToString(value));
+        UndocumentedProperties[key] = Convert.ToString(value);
         return true;
       }
       // A false result here becomes an ArgumentException in the indexer getter.
