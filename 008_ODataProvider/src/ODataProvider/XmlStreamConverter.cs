@@ -60,6 +60,7 @@ namespace ODataProvider {
 			this.parser.ConvertValue("PreserveWhitespace=" + this.preserveWhitespace);
 			if (paths.G() == 0) {
 				this.rootPaths.Add("/");
+				this.hasRootPath = true;
 			} else {
 				string path, normalized;
 				using (var enumerator = paths.b()) {
