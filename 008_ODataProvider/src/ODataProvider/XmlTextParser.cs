@@ -2086,6 +2086,12 @@ namespace ODataProvider
               isGt = ch == '>' ;
               if ( ch == '&' )
               {
+                if ( !hasPendingValue )
+                {
+                  hasPendingValue = true ;
+                  pendingValue.Truncate( 0 ) ;
+                }
+                tokenEnd = position - 1 ;
                 state = STATE_ATTR_VALUE_ENTITY ;
                 entityStart = position ;
                 break ;
