@@ -33,6 +33,17 @@ namespace SharePoint.Tests
         }
 
         [Fact]
+        public void ALikeWithAnApostropheSendsTheQuoteDoubled()
+        {
+            using (LocalSharePointServer server = ShelfServer())
+            using (SharePointConnection connection = new SharePointConnection("Schema=REST;URL=" + server.Url + ";OAuth Access Token=tok;"))
+            {
+                Assert.Empty(PublicClassTests.Rows(connection, "SELECT Title FROM [Shelf] WHERE Title LIKE 'O''Neil'"));
+                Assert.Equal("?$select=Title,Id&$filter=Title eq 'O''Neil'", server.Requests.Last().Query);
+            }
+        }
+
+        [Fact]
         public void NotSendsItsConditionInParentheses()
         {
             using (LocalSharePointServer server = ShelfServer())

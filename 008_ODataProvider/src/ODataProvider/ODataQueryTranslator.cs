@@ -1199,7 +1199,7 @@ namespace ODataProvider {
 		private string BuildLikeExpression(string column, string pattern)
 		{
 			string result = "";
-			string value = pattern;
+			string value = pattern.Replace("'", "''");
 			
 			// The '%' at both ends is checked on the text after the first '%', so a lone "%" falls
 			// through to the endswith branch.
