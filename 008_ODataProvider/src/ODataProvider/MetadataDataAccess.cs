@@ -2125,7 +2125,7 @@ namespace ODataProvider {
 			bool result = false;
 			EvdeFen.Sql.IDataAccess dataAccess = iConnection.GetDataAccess();
 			// This walks the whole chain of data accesses. Any WrappedDataAccess in the chain
-			// makes the result true, and an error from GetNext is swallowed.
+			// makes the result true, and an error from GetNext ends the walk.
 			while (dataAccess != null)
 			{
 				if (dataAccess is WrappedDataAccess)
@@ -2138,6 +2138,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception)
 				{
+					dataAccess = null;
 				}
 			}
 			return result;
