@@ -117,9 +117,8 @@ namespace ODataProvider
       {
          string s = "";
          // Cuts the buffer just after the first "</entry>" (8 characters long), so at most one
-         // entry is kept as a sample. With no "</entry>" the index is -1, giving 7, so any buffer
-         // longer than 7 characters is cut to 7.
-         if (bulk_builder.X() > (bulk_builder.h("</entry>") + 8))
+         // entry is kept as a sample. With no "</entry>" the buffer is kept whole.
+         if (bulk_builder.h("</entry>") != -1 && bulk_builder.X() > (bulk_builder.h("</entry>") + 8))
             bulk_builder.V(bulk_builder.h("</entry>") + 8);
 
          // A lone entry document is wrapped in a feed element so callers always get feed-shaped
