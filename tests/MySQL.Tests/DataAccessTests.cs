@@ -107,6 +107,47 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void AProcedureCallGivesBothOfItsOutputParameters()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(IN a INT, OUT b INT, OUT c INT) BEGIN SET b = a * 2; SET c = a + 1; END");
+            try
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("a", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.INPUT, 21));
+                values.Add(new QueryParameter("b", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.OUTPUT, null));
+                values.Add(new QueryParameter("c", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.OUTPUT, null));
+                ISPResultSet result = (ISPResultSet)handle.ExecuteQuery(4, "EXEC " + procedure, values, 0);
+
+                Assert.Equal(42, Convert.ToInt32(result.GetOutputValue("b", ColumnInfo.DATA_TYPE_INTEGER)));
+                Assert.Equal(22, Convert.ToInt32(result.GetOutputValue("c", ColumnInfo.DATA_TYPE_INTEGER)));
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
+        public void AnInoutParameterTakesItsValueInAndGivesTheNewOneBack()
+        {
+            string procedure = "p_" + table;
+            Run("CREATE PROCEDURE " + procedure + "(INOUT b INT) SET b = b * 2");
+            try
+            {
+                QueryParameterCollection values = new QueryParameterCollection();
+                values.Add(new QueryParameter("b", ColumnInfo.DATA_TYPE_INTEGER, QueryParameter.INPUT_OUTPUT, 21));
+                IResultSet result = handle.ExecuteQuery(4, "EXEC " + procedure, values, 0);
+
+                Assert.Equal(42, Convert.ToInt32(((ISPResultSet)result).GetOutputValue("b", ColumnInfo.DATA_TYPE_INTEGER)));
+            }
+            finally
+            {
+                Run("DROP PROCEDURE " + procedure);
+            }
+        }
+
+        [Fact]
         public void GetSchemaListsTheTableAndItsColumns()
         {
             DataTable tables = handle.GetSchema("Tables", new string[] { null, MariaDbTests.Database, table });
@@ -180,6 +221,24 @@ namespace MySQL.Tests
                 Assert.Equal("int", reader["DataTypeName"]);
                 Assert.True(reader.Read());
                 Assert.Equal("varchar", reader["DataTypeName"]);
+            }
+        }
+
+        [Fact]
+        public void SysForeignKeysListsAForeignKeyButNotAUniqueKey()
+        {
+            string child = "c_" + table;
+            Run("CREATE UNIQUE INDEX u_name ON " + table + " (name)");
+            Run("CREATE TABLE " + child + " (id INT PRIMARY KEY, parent INT, CONSTRAINT fk_parent FOREIGN KEY (parent) REFERENCES " + table + " (id))");
+            try
+            {
+                Func<string, string[]> keysOf = name => { DataTable keys = new DataTable(); keys.Load(new MySQLDataReader(Run("SELECT ColumnName FROM sys_foreignkeys WHERE TableName = @t", "t", name), null, CommandBehavior.Default)); return keys.Rows.Cast<DataRow>().Select(row => (string)row["ColumnName"]).ToArray(); };
+                Assert.Equal(new[] { "parent" }, keysOf(child));
+                Assert.Empty(keysOf(table));
+            }
+            finally
+            {
+                Run("DROP TABLE " + child);
             }
         }
 

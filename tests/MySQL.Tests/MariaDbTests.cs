@@ -120,6 +120,19 @@ namespace MySQL.Tests
         }
 
         [Fact]
+        public void TwoSelectsSentTogetherGiveBothResults()
+        {
+            // The end-of-rows packet of the first result says that another result follows.
+            MySqlResultSet rows = new QueryContext("SELECT 'a'; SELECT 'b'", 1, connection).c();
+            Assert.True(rows.Next());
+            Assert.Equal("a", (string)rows.GetValue(0, FieldType.String));
+            Assert.True(rows.NextResult());
+            Assert.True(rows.Next());
+            Assert.Equal("b", (string)rows.GetValue(0, FieldType.String));
+            rows.Close();
+        }
+
+        [Fact]
         public void TheAddInsInformationSchemaQueryListsTheDatabasesTables()
         {
             // DataProvider/MySQL.vb, DataObjects: TABLE_NAME is the third column of INFORMATION_SCHEMA.TABLES.
@@ -134,6 +147,23 @@ namespace MySQL.Tests
             Exception error = Assert.ThrowsAny<Exception>(() => Execute("SELECT * FROM no_such_table_here"));
 
             Assert.Contains("no_such_table_here", error.Message);
+        }
+
+        [Fact]
+        public void ACp1257ConnectionReadsBalticText()
+        {
+            MySqlClientConnection baltic = Open(Password, "characterset", "cp1257");
+            try
+            {
+                MySqlResultSet rows = new QueryContext("SELECT CONVERT(0xE0EFFE USING cp1257)", 1, baltic).c();
+                Assert.True(rows.Next());
+                Assert.Equal("\u0105\u013c\u017e", (string)rows.GetValue(0, FieldType.String));
+                rows.Close();
+            }
+            finally
+            {
+                baltic.Close();
+            }
         }
 
         [Fact]
