@@ -101,9 +101,9 @@ namespace ceo190K {
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";
-            if (folderName.Equals("calendar", System.StringComparison.OrdinalIgnoreCase)) {
+            if (AL.tS(folderName, "calendar")) {
                 attributes += cancellations;
-            } else if (folderName.Equals("tasks", System.StringComparison.OrdinalIgnoreCase)) {
+            } else if (AL.tS(folderName, "tasks")) {
                 attributes += taskOccurrences;
             }
             return attributes;
