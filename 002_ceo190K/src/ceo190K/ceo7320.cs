@@ -192,29 +192,6 @@ namespace ceo190K {
 			return result;
 		}
 
-		/// <summary>
-		/// This returns a leading-space attribute string for CreateFolder. Calendar gets
-		/// SendToNone. Contacts, tasks and a null name get nothing. Every other name gets SaveOnly.
-		/// The comparisons are case-sensitive.
-		/// </summary>
-		private string GetDispositionAttribute( string folderName ) {
-			string saveOnly = " MessageDisposition=\"SaveOnly\"";
-			string sendToNone = " SendMeetingInvitations=\"SendToNone\"";
-			string result;
-			bool flag = folderName != null && !folderName.Equals( "contacts" ) && !folderName.Equals( "tasks" );
-			if ( !flag ) {
-				result = "";
-			} else {
-				flag = !folderName.Equals( "calendar" );
-				if ( !flag ) {
-					result = sendToNone;
-				} else {
-					result = saveOnly;
-				}
-			}
-			return result;
-		}
-
 		public string c() {
 			string info = this.GetInfo();
 			return info;
