@@ -175,9 +175,10 @@ namespace ceo190K {
 			string p = "";
 			// Trims anything after the first "</entry>"; the 8 is the length of that tag, so it
 			// stays in the result.
-			bool ax = contentBuffer.D("</entry>") == -1 || contentBuffer.T() <= contentBuffer.D("</entry>") + 8;
+			int entryEnd = contentBuffer.D("</entry>");
+			bool ax = entryEnd == -1 || contentBuffer.T() <= entryEnd + 8;
 			if (!ax) {
-				contentBuffer.E(contentBuffer.D("</entry>") + 8);
+				contentBuffer.E(entryEnd + 8);
 			}
 			// When no feed element is buffered, the entry text is wrapped in a feed element so the
 			// result has a single feed root.

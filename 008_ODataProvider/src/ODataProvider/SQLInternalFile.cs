@@ -118,8 +118,9 @@ namespace ODataProvider
          string s = "";
          // Cuts the buffer just after the first "</entry>" (8 characters long), so at most one
          // entry is kept as a sample. With no "</entry>" the buffer is kept whole.
-         if (bulk_builder.h("</entry>") != -1 && bulk_builder.X() > (bulk_builder.h("</entry>") + 8))
-            bulk_builder.V(bulk_builder.h("</entry>") + 8);
+         int entryEnd = bulk_builder.h("</entry>");
+         if (entryEnd != -1 && bulk_builder.X() > (entryEnd + 8))
+            bulk_builder.V(entryEnd + 8);
 
          // A lone entry document is wrapped in a feed element so callers always get feed-shaped
          // markup.
