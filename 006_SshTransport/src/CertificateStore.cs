@@ -812,9 +812,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 output[i + j] = (byte)(input[i + j] ^ stream[j]);
             }
 
-            for (int k = 15; k >= 0 && ++counter[k] == 0; k--)
-            {
-            }
+            SshTransportBase.IncrementCounter(counter);
         }
 
         return output;

@@ -1159,19 +1159,11 @@ namespace SshTransport {
 			return text;
 		}
 		private bool PrincipalsContain(byte[] principals,string host) {
-			int offset=0;
-			while(host!=null&&offset+4<=principals.Length) {
-				int length=(principals[offset]<<24)|(principals[offset+1]<<16)|
-					(principals[offset+2]<<8)|principals[offset+3];
-				offset+=4;
-				if(length<0||offset+length>principals.Length) {
-					break;
-				}
-				string name=System.Text.Encoding.UTF8.GetString(principals,offset,length);
-				if(string.Equals(name,host,StringComparison.OrdinalIgnoreCase)) {
+			SshPacket names=new SshPacket(principals);
+			while(host!=null&&names.r()>0) {
+				if(string.Equals(names.xy(),host,StringComparison.OrdinalIgnoreCase)) {
 					return true;
 				}
-				offset+=length;
 			}
 			return false;
 		}
