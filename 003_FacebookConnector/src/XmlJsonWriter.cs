@@ -183,11 +183,7 @@ namespace FacebookConnector {
         last = RootLevels.O(RootLevels.d() - 1);
         total--;
         // The held-back row receives pending values with the next batch, not this one.
-        if (batchSize > 0) {
-          ObjectList2 rows = new ObjectList2();
-          for (int row = 0; row < total; row++) rows.Add(RootLevels.O(row));
-          RootLevels = rows;
-        }
+        RootLevels.RemoveAt(total);
       }
       ApplyPendingValues();
       TokenRequest indexes = BuildColumnIndexes();
