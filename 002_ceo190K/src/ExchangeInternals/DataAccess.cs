@@ -293,10 +293,11 @@ namespace ceo190K {
 			select.SetCriteria(statement.GetCriteria());
 			IResultSet items = new SqlMemoryQuery(next, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), query.GetCommandType(), query.GetQueryId(), query.GetBatchId()), parameters, behavior);
 			SqlConditionNode where = statement.GetCriteria();
+			ColumnInfo[] columns = connection.GetColumns(null, null, statement.GetTableName());
 			int affected = 0;
 			try {
 				while (items.Next()) {
-					statement.SetCriteria((SqlConditionNode)Inputs(where, new SqlCriteria(new SqlGeneralColumn("ItemId"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.STRING, (string)items.GetValue(0))), connection.GetColumns(null, null, statement.GetTableName())));
+					statement.SetCriteria((SqlConditionNode)Inputs(where, new SqlCriteria(new SqlGeneralColumn("ItemId"), ComparisonType.EQUAL, new SqlValueExpression(SqlValueType.STRING, (string)items.GetValue(0))), columns));
 					affected += base.ExecuteQuery(query, parameters, behavior).GetRowsAffected();
 				}
 			} finally {
