@@ -78,12 +78,14 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
 
   /// <summary>
   /// The certificate filter decides whether the server certificate is accepted. Any exception it
-  /// throws is swallowed, leaving accept[0] as the batch set it.
+  /// throws is swallowed and the certificate is rejected.
   /// </summary>
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
       accept[0]=CertificateFilter.F(context,data,accept[0]);
-    } catch (Exception) {}
+    } catch (Exception) {
+      accept[0]=false;
+    }
   } // OnDownloadChunk
 
   public void OnStatusText(string text) {
