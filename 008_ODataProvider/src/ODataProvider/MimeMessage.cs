@@ -867,9 +867,9 @@ namespace ODataProvider
 				header.Y(this.v.u(header.G()));
 			}
 			// Header notifications carry the index of the part being parsed. At this point that
-			// part has not been added yet, so the index is the list count minus one. The root part
+			// part has not been added yet, so the index is the list count. The root part
 			// uses -1.
-			int partIndex = parts.a() - 1;
+			int partIndex = parts.a();
 			
 			
 			if ((System.Object) part == (System.Object) rootPart)
