@@ -88,7 +88,7 @@ namespace ODataProvider
                 }
                 else
                 {
-                    return TextHelper.a(url, schemeEnd + 2, slash);
+                    return TextHelper.a(url, schemeEnd + 2, slash != -1 && slash < colon ? slash : colon);
                 }
             }
 
