@@ -86,7 +86,7 @@ namespace ODataProvider {
         Context.LD("other:TableKind", row.Dk("kind"));
         Context.LD("other:ContentType", contentType);
 
-        if (allowResourceUrl && Connection.GetConnectionProperty("Url").Contains(row.Dk("href"))) {
+        if (allowResourceUrl && !StringHelper.GD(row.Dk("href")) && Connection.GetConnectionProperty("Url").Contains(row.Dk("href"))) {
           Context.LD("other:IsResourceURL", "true");
           Context.LD("Description", "The ResourceUrl table.");
         } else {
