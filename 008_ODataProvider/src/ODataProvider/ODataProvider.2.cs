@@ -713,14 +713,21 @@ internal class OAuthClient
     /// </summary>
     private string BuildOAuthHeader(string method, string url, int mode)
     {
-        // AddParameter skips names that already exist and empty values, so an oauth_token or
-        // signature left over from an earlier call is kept, not replaced.
+        // AddParameter skips names that already exist and empty values, so an oauth_token left
+        // over from an earlier call is kept, not replaced. Timestamp, nonce and signature are
+        // renewed on every call.
+        int oldSignature = FindParameter("oauth_signature", true);
+        if (oldSignature >= 0)
+        {
+            this.parameters.vf(oldSignature);
+        }
+
         AddParameter("oauth_token", accessToken);
         AddParameter("oauth_version", OAuthVersion());
         AddParameter("oauth_signature_method", SignatureMethodName());
         AddParameter("oauth_consumer_key", ClientId());
-        AddParameter("oauth_timestamp", "" + GetUnixTimestamp());
-        AddParameter("oauth_nonce", StringHelper.i());
+        SetParameter("oauth_timestamp", "" + GetUnixTimestamp());
+        SetParameter("oauth_nonce", StringHelper.i());
         string secret = TokenSecret();
         // '+' in the token secret is escaped before decoding so that it stays a literal plus and
         // does not turn into a space.
@@ -771,6 +778,7 @@ internal class OAuthClient
                     {
                         // For RSA the signature comes from CertificateStore only when no key bytes
                         // were set beforehand; bytes already set are reused as they are.
+                        byte[] signature = this.RsaKey();
                         skip = !(this.RsaKey() == null);
                         if (!skip)
                         {
@@ -783,12 +791,12 @@ internal class OAuthClient
                             store.SetPassword(PendingSignatureValue());
                             store.SetAlias(StringHelper.sB(SignedParameterNames(), "*"));
                             store.CloseStore();
-                            RsaKey(store.GetCertificateData());
+                            signature = store.GetCertificateData();
                         }
 
                         try
                         {
-                            AddParameter("oauth_signature", StringHelper.bh(this.RsaKey()));
+                            AddParameter("oauth_signature", StringHelper.bh(signature));
                         }
                         catch (System.Exception )
                         {
@@ -1089,9 +1097,7 @@ internal class OAuthClient
         if (!skip)
         {
             request.lR("Basic " + StringHelper.bu(this.clientId + ":" + clientSecret));
-            // Basic auth forces grantType 3, which changes the grant_type sent below and clears
-            // the Authorization header afterwards.
-            grantType = 3;
+            // With Basic auth the Authorization header is cleared afterwards.
         }
 
         handler.SetListener(new NullRequestHandler());
@@ -1178,12 +1184,12 @@ internal class OAuthClient
                         }
                     }
 
-                    // With Basic auth neither client credentials nor code/refresh_token are put in
-                    // the body; only grant_type and the extra parameters go.
-                    skip = useBasicAuth;
+                    // With Basic auth the client credentials are not put in the body, and a client
+                    // grant sends only grant_type and the extra parameters.
+                    skip = useBasicAuth && grantType == 3;
                     if (!skip)
                     {
-                        skip = !includeClientId;
+                        skip = !includeClientId || useBasicAuth;
                         if (!skip)
                         {
                             AddParameter("client_id", this.clientId);
@@ -1229,7 +1235,7 @@ internal class OAuthClient
                             }
 
                             AddParameter("refresh_token", refreshToken);
-                            skip = !useHash;
+                            skip = !useHash || useBasicAuth;
                             if (!skip)
                             {
                                 AddParameter("hash", Sha256Hex(clientSecret + "|" + refreshToken));
@@ -1345,7 +1351,7 @@ internal class OAuthClient
         finally
         {
             lastRequestBody = handler.GetContentTypeHeader();
-            skip = !(grantType == 3);
+            skip = !useBasicAuth;
             if (!skip)
             {
                 // The Basic header is cleared after the call so it does not leak onto later
