@@ -266,8 +266,9 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     NameValueStore collectionMap = new NameValueStore();
     ValueList<String> repeatPaths = new ValueList<String>();
     ValueList<String> subRepeatPaths = new ValueList<String>();
-    // Navigation parent types are changed to their top-level matches here, so ConfigureAtom later
-    // only sees EntitySet or Singleton for these.
+    // Navigation parent types are changed to their top-level matches here for the JSON paths only;
+    // ConfigureAtom still sees the original parent type.
+    String parentType = this.parentType;
     if (parentType.Equals("NavigationCollection")) {
       parentType = "EntitySet";
     } else if (parentType.Equals("NavigationEntity")) {
