@@ -110,7 +110,7 @@ namespace ODataProvider
 
 		public override void ApplyOrdering(BindContext context)
 		{
-			if (this.HasOrdering())
+			if (this.HasOrdering() && this.orderSpecs != null)
 			{
 				int[] array = new int[this.orderSpecs.Size()];
 				int[] array2 = new int[this.orderSpecs.Size()];
