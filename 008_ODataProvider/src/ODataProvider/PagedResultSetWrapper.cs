@@ -838,10 +838,13 @@ namespace ODataProvider
                                         }
                                     }
 
-                                    // Unlike the general-column branch this lookup has no null
-                                    // check, so a formula column reaching here without an alias
-                                    // throws.
-                                    o = ordinals.r(key4.ToLower());
+                                    // As in the general-column branch, a formula column reaching
+                                    // here without an alias gets no ordinal.
+                                    flag = key4 != null;
+                                    if (flag)
+                                    {
+                                        o = ordinals.r(key4.ToLower());
+                                    }
                                 } else
                                 {
                                     o = null;
