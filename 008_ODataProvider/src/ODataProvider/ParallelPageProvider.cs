@@ -88,7 +88,7 @@ namespace ODataProvider {
 			} else if (r1.State == 2) {
 				// t is a deadline in milliseconds. With 30 seconds it is now plus 30000.
 				var t = timeoutSeconds * 1000 + ArrayHelper.O();
-				while ( (r1.State == 2) && (ArrayHelper.O() > t) )
+				while ( (r1.State == 2) && (ArrayHelper.O() < t) )
 					MonitorHelper.P(r1, 20);
 				// A slot still in state 2 after the wait has nothing new to read, so null is
 				// returned and no page is read.
@@ -271,10 +271,12 @@ namespace ODataProvider {
 				// Takes a permit and then waits until the target slot is no longer running. This
 				// limits the number of requests running at once to ThreadCount.
 				slotSemaphore.WaitOne();
-				while ( r.State == 1 ) {
+				while ( (r.State == 1) && (closing == false) ) {
 					lock ( r )
 						MonitorHelper.P(r, 20);
 				}
+				if (closing == true)
+					return;
 				lock ( r ) {
 					f = ArrayHelper.O();
 					var r1 = ILinkSink.V(g);
@@ -290,6 +292,7 @@ namespace ODataProvider {
 				}
 			}
 		} catch (Exception r2) {
+			RemoveInFlight(p);
 			LogError(r2);
 			throw new CompileException("", ErrorFormatter.X(r2), r2);
 		}
