@@ -222,6 +222,7 @@ namespace ODataProvider
 			int result;
 			bool flag = ((EvdeFen.Sql.IPageResult) resultSet).SetIndexWithinPage(-1);
 			if (flag) {
+				this.isPositioned = true;
 				result = ((EvdeFen.Sql.IPageResult) resultSet).GetRowsInPage();
 			}
 			else {
@@ -387,6 +388,10 @@ namespace ODataProvider
 		/// </summary>
 		public bool Absolute(int r)
 		{
+			if (r == -1 && this.currentSlice != this.firstSlice)
+			{
+				this.Close();
+			}
 			bool result = (r == -1) ? this.OpenFirstSlice() : false;
 			return result;
 		}
