@@ -167,6 +167,10 @@ namespace ODataProvider
 					}
 					else
 					{
+						if (nestedEntry == null)
+						{
+							nestedEntry = new ParsedEntry();
+						}
 						next = 83;
 					}
 					break;
@@ -209,13 +213,6 @@ namespace ODataProvider
 			switch (state)
 			{
 				case 1:
-					if (emitTopLevel)
-					{
-						// In topLevel mode an entry is complete when the root's child closes.
-						EmitEntry(currentEntry);
-						currentEntry = null;
-						nestedEntry = null;
-					}
 					break;
 				case 35:
 					if (StringHelper.sN("code", name))
@@ -230,10 +227,9 @@ namespace ODataProvider
 					}
 					break;
 				case 49:
-					if (!emitTopLevel)
 					{
-						// Outside topLevel mode an entry is complete when its array item closes;
-						// all partial state is cleared for the next one.
+						// An entry is complete when its array item (or, in topLevel mode, the
+						// root's child) closes; all partial state is cleared for the next one.
 						EmitEntry(currentEntry);
 						currentEntry = null;
 						nestedEntry = null;
