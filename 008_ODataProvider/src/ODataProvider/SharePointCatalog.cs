@@ -630,7 +630,7 @@ namespace ODataProvider {
       // On update, the first new value of Name is passed as the new role name. The key Name still
       // identifies the role being renamed.
       sb.Append("    <mirorel:check attr=\"_update.name#1\">");
-      sb.Append("      <mirorel:set attr=\"[_input.newname]\" value=\"[_update.name#1]\"/>");
+      sb.Append("      <mirorel:set attr=\"_input.newname\" value=\"[_update.name#1]\"/>");
       sb.Append("    </mirorel:check>");
       sb.Append("    <mirorel:set attr=\"operationname\" value=\"spsUpdateRole\"/>");
       sb.Append("    <mirorel:call op=\"sharepointadoExecuteOperation\" ignoreprefix=\"sps\" output=out>");
