@@ -735,7 +735,7 @@ namespace ODataProvider
 				requestBuilder.Ka(versionUrl);
 			}
 
-			this.bt(headers.l());
+			this.bt(rangeRequested ? headers.l() : savedHeaders.l());
 			l(rangeRequested);
 			this.SelectNode(requestBuilder.l());
 
