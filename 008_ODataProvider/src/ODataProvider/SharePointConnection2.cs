@@ -135,7 +135,7 @@ namespace ODataProvider
 			{
 				schema = "SharePoint";
 			}
-			if (IsUpperCaseIdentifiers())
+			if (IsUpperCaseIdentifiers() && schema != null)
 			{
 				schema = schema.ToUpper();
 			}
@@ -1711,6 +1711,7 @@ namespace ODataProvider
 			isOpen = false;
 
 			dataAccess = null;
+			metadataAccess = null;
 			primaryCache = null;
 			secondaryCache = null;
 
