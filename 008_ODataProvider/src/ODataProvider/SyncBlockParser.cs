@@ -129,7 +129,9 @@ namespace ODataProvider
 			// remove namespace prefix
 			string _id = Parser(id);
 
-			if(TextHelper.e(_id, "after")) {
+			if((TextHelper.e(_id, "after") || TextHelper.e(_id, "before")) && TK == null) {
+				xC = new Exception("The <before> and <after> blocks must be contained in <sync> blocks. More than one set of <before> and <after> blocks must appear in pairs. Error Position: (" + hr.U + "," + hr.KK() + ").");
+			} else if(TextHelper.e(_id, "after")) {
 				// An after block with no before block starts its own item.
 				if(TK.Header == null) {
 					TK.Header = TK.AddItem();
