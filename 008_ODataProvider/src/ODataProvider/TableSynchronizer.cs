@@ -417,6 +417,7 @@ namespace ODataProvider
 			}
 			foreach (lh objDiffInfo in objDiffSet.ChangedColumns)
 			{
+				ColumnInfo objCachedColumn = objDiffInfo.f;
 				if (objDiffInfo.G(4))
 				{
 					if ((null != (this.Logger)))
@@ -436,6 +437,10 @@ namespace ODataProvider
 					try
 					{
 						this.RenameColumn(objSourceTable, objDiffInfo.f, objDiffInfo.C);
+						objCachedColumn = ColumnInfo.CreateFrom(objCachedColumn, objCachedColumn.GetOrdinal(), objCachedColumn.GetCatalogName(), objCachedColumn.GetSchemaName(), objCachedColumn.GetTableName(), objCachedColumn.GetTableAlias(),
+						                                        objDiffInfo.C.GetColumnAlias(), objDiffInfo.C.GetColumnAlias(), objCachedColumn.GetDataType(), objCachedColumn.GetBinaryDataType(),
+						                                        objCachedColumn.GetColumnSize(), objCachedColumn.GetPrecision(), objCachedColumn.GetScale(), objCachedColumn.GetIsDbGenerated(), objCachedColumn.GetIsOwnedByDB(),
+						                                        objCachedColumn.GetIsHidden(), objCachedColumn.GetIsNullable(), objCachedColumn.GetIsReadonly(), objCachedColumn.GetIsKey(), objCachedColumn.GetIsAutoIncrement(), objCachedColumn.GetDescription(), objCachedColumn.GetReference());
 						if ((null != (this.Logger)))
 						{
 							this.Logger.Log(DatabaseProviderBase.atb, "", "The column [{0}] has been modify from the schema.", new string[] { objDiffInfo.C.GetColumnAlias() });
@@ -471,7 +476,7 @@ namespace ODataProvider
 					{
 						try
 						{
-							this.ChangeColumnType(objSourceTable, objDiffInfo.f, objDiffInfo.C);
+							this.ChangeColumnType(objSourceTable, objCachedColumn, objDiffInfo.C);
 							if ((null != (this.Logger)))
 							{
 								this.Logger.Log(DatabaseProviderBase.atb, "", "The column [{0}] data type has been modified from the schema.", new string[] { objDiffInfo.C.GetColumnAlias() });
@@ -505,7 +510,7 @@ namespace ODataProvider
 					{
 						try
 						{
-							this.ChangeColumnType(objSourceTable, objDiffInfo.f, objDiffInfo.C);
+							this.ChangeColumnType(objSourceTable, objCachedColumn, objDiffInfo.C);
 							if ((null != (this.Logger)))
 							{
 								this.Logger.Log(DatabaseProviderBase.atb, "", "The column [{0}] size has been modify from the schema.", new string[] { objDiffInfo.C.GetColumnAlias() });
