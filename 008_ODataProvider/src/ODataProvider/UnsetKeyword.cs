@@ -81,11 +81,11 @@ namespace ODataProvider {
 					attribute = TextHelper.a(attribute, dot + 1);
 				}
 			}
-			i = keyword.namespaceValue == null;
+			i = keyword.namespaceValue == null || item == null;
 			if (!i) {
 				ns = new NamespaceDeclaration(keyword.namespaceValue.Y(context));
-				// Namespace removal runs before the null check on item, so an unresolved item with
-				// ns set reaches AE on a null reference.
+				// Namespace removal runs before the null check on item, so it is skipped when item
+				// does not resolve.
 				item.AE(ns.Q, ns.I);
 			}
 			i = item == null;
