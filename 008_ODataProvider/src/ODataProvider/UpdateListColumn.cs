@@ -20,6 +20,7 @@ namespace ODataProvider
 		private CommandArguments context;
 		public void Execute(CommandArguments args)
 		{
+			listFound = false; columnFound = false;
 			context = args; requestBuilder = new IOptionWriterGc((IJsonBulkWriter)this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, requestBuilder);
 
