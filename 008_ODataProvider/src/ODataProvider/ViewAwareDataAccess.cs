@@ -87,8 +87,8 @@ namespace ODataProvider {
         }
 
         public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int options) {
-            // When any view was expanded, the rewritten query runs on a new command with no
-            // parameters, so parameters passed in are not used on that path.
+            // When any view was expanded, the rewritten query runs on a new command with the
+            // parameters passed in.
             bool modified = new ViewExpansionModifier().Apply(sources, query.GetQuery());
             if (modified) {
                 var command = new CachedCommand();
@@ -96,7 +96,7 @@ namespace ODataProvider {
                 command.SetQuery(query.GetQuery());
                 command.SetCommandType(1);
                 command.Prepare();
-                var result = command.Execute(new QueryParameterCollection());
+                var result = command.Execute(parameters);
                 return result;
             }
 
@@ -113,9 +113,9 @@ namespace ODataProvider {
             }
 
             protected override SqlTable Visit(SqlTable table) {
-                // Only tables that are both nested join and nested query tables are visited
-                // further; all others are offered to every source for expansion.
-                if (!(table.IsNestedJoinTable() && table.IsNestedQueryTable())) {
+                // Nested join and nested query tables are visited further; all others are
+                // offered to every source for expansion.
+                if (!(table.IsNestedJoinTable() || table.IsNestedQueryTable())) {
                     SqlTable expanded = table;
                     foreach (ViewSource source in sources) {
                         expanded = source.ExpandTable(expanded);
