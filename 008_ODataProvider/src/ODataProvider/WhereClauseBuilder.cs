@@ -76,6 +76,7 @@ internal class WhereClauseBuilder {
                 }
                 CriterionSet ae = BuildCriteria(v, ac);
                 if (ae == null) {
+                    r = false;
                     continue;
                 }
                 // The set is OR-ed together before inspection, so the checks below see the
