@@ -77,14 +77,16 @@ private CommandArguments context;
 
         /// <summary>
         /// accept[0] carries the current decision in and the final decision out. If
-        /// CertificateFilter.F throws, the exception is swallowed and accept[0] keeps its incoming
-        /// value.
+        /// CertificateFilter.F throws, the exception is swallowed and accept[0] is set to false so
+        /// the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string name, string description, string detail, bool[] accept)
         {
             try {
                 accept[0] = CertificateFilter.F(context, certificate, accept[0]);
-            } catch (Exception ex) {}
+            } catch (Exception ex) {
+                accept[0] = false;
+            }
         }
 
         public void WriteLabel(string label)
