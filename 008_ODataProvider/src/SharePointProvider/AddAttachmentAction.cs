@@ -70,6 +70,7 @@ namespace SharePointProvider
                 }
                 this.statement.Kx("url", url + xmlDoc.GetDescription());
                 this.statement.Kx("success", "True");
+                this.statement.Kx("result", "True");
                 this.statement.Bt();
 
             }
