@@ -101,8 +101,8 @@ namespace SharePointProvider {
 					}
 				}
 			}
-			Initialize(true);
 			statement = sqlStatement;
+			Initialize(true);
 		}
 
 		private void Initialize(bool createTable) {
@@ -608,9 +608,10 @@ namespace SharePointProvider {
 					SqlTextBuilder2 key = new SqlTextBuilder2();
 					for (int k = 0; k < keyColumnIndexes.Length; k++)
 					{
-						// Key values are concatenated with no separator, so ("1","23") and
-						// ("12","3") give the same key string.
-						key.fV(((System.Data.IDataRecord)reader)[k].ToString());
+						// Each key value is prefixed with its length, so distinct key tuples give
+						// distinct key strings.
+						string part = ((System.Data.IDataRecord)reader)[k].ToString();
+						key.fV(part.Length + ":" + part);
 					}
 					existingKeys.Put(key.ToString(), "");
 				}
@@ -646,7 +647,8 @@ namespace SharePointProvider {
 					object[] keyValues = new object[keyColumnIndexes.Length];
 					for (int k = 0; k < keyColumnIndexes.Length; k++)
 					{
-						rowKey.fV(((System.Data.IDataRecord)reader)[keyColumnIndexes[k]]);
+						string rowPart = ((System.Data.IDataRecord)reader)[keyColumnIndexes[k]].ToString();
+						rowKey.fV(rowPart.Length + ":" + rowPart);
 						keyValues[k] = ((System.Data.IDataRecord)reader)[keyColumnIndexes[k]];
 					}
 					bool isNew = !(existingKeys.ContainsKey(rowKey.ToString()));
