@@ -72,10 +72,11 @@ namespace SharePointProvider {
           query.Append("SELECT * FROM ").Append(schemaTable).Append(" WHERE ").Append(cache.GetConnection().C(tableNameColumn)).Append(" = '").Append(escapedTableName).Append("'");
         }
         bool opened = false;
+        IDataReader schemaReader = null;
         try
         {
           if(cache.GetConnection().M()) { cache.OpenConnection(); opened = true; }
-          IDataReader schemaReader = cache.ExecuteReader(query.ToString(), CommandBehavior.SingleResult, new ItemList<QueryParameter>());
+          schemaReader = cache.ExecuteReader(query.ToString(), CommandBehavior.SingleResult, new ItemList<QueryParameter>());
           while(schemaReader.Read()) {
             found = true;
             string name = (string) schemaReader[columnNameColumn];
@@ -104,6 +105,9 @@ namespace SharePointProvider {
         }finally
         {
           try {
+            if(schemaReader != null) {
+              schemaReader.Close();
+            }
             if(opened) {
               cache.CloseConnection();
             }          }catch (Exception) {}
@@ -234,7 +238,7 @@ namespace SharePointProvider {
         }
         object fieldValue = (results == null) ? GetRecordValue(dataReader, index+1) : value;
 
-        if(cache.GetOptions().qv() && fieldValue != null && fieldValue is DateTime) {
+        if(cache != null && cache.GetOptions().qv() && fieldValue != null && fieldValue is DateTime) {
           fieldValue = cache.GetConnection().kA().ConvertParameterValue(fieldValue, dbType);
         }
         column.SetValue(fieldValue);
@@ -383,7 +387,7 @@ namespace SharePointProvider {
     }
     public static string GetColumnName2(IDataReader d, int index) {
       index--;
-      string colName = d.GetSchemaTable().Columns[index].ColumnName;
+      string colName = d.GetName(index);
       return colName;
     }
     public static int GetFieldCount(IDataReader d) {
