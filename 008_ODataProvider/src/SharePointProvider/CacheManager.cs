@@ -840,7 +840,11 @@ namespace SharePointProvider {
 			ItemList<QueryArgument> existsArgs = _commandFactory.L(); 
 			PrepareCommand(existsStatement, _commandFactory.P(), CommandBehavior.Default, existsArgs, 5); 
 
-			return _connection.kw(); 
+			Boolean exists = _connection.kw(); 
+
+			_connection.kM(); 
+
+			return exists; 
 		} 
 
 		private Int32 UpdateExisting(IResultSet resultset) { 
