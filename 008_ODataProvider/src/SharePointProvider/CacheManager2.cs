@@ -215,9 +215,9 @@ namespace SharePointProvider {
                     String viewSchema = views.k(i);
                     String viewName = views.W(i);
 
-                    // Views pass the name and schema in a different order from the table call
+                    // Views pass the name and schema in the same order as the table call
                     // above.
-                    ColumnFilter columns = connection.GetColumnsWithPseudo(viewName, viewSchema, viewCatalog);
+                    ColumnFilter columns = connection.GetColumnsWithPseudo(viewSchema, viewName, viewCatalog);
 
                     metadataConnection.RegisterTable(viewSchema, viewName, viewCatalog, true, columns);
                 }
@@ -301,7 +301,7 @@ namespace SharePointProvider {
             }
             if (cacheStatement.GetTransactionId() != null && cacheStatement.GetTransactionId().Length > 0) {
                 if (cacheStatement.GetOpenTransaction()) {
-                    if (transactionConnections.ContainsKey(cacheStatement.GetTransactionId())) {
+                    if (transactionConnections.ContainsKey(cacheStatement.GetTransactionId().ToUpper())) {
                         throw ExceptionFactory.S("ExecutionException", "Transaction [{0}] is already open.", new object[] { cacheStatement.GetTransactionId() });
                     }
                     transactionConnection = cacheUtils.CreateCacheConnection();
@@ -525,8 +525,9 @@ namespace SharePointProvider {
             string tableName = cacheStatement.GetTable().GetName();
             Command command = new CommandFactory().B(connection, 1, sql);
 
+            EvdeFen.Sql.IResultSet results = null;
             try {
-                EvdeFen.Sql.IResultSet results = command.il(parameters);
+                results = command.il(parameters);
             
                 bool exists = cacheConnection.TableExists(tableName);
                 if (!exists) {                
@@ -547,6 +548,10 @@ namespace SharePointProvider {
             } catch (Exception e) {
                 cacheConnection.EndChangeSet(false);
                 throw e;
+            } finally {
+                if (results != null) {
+                    results.Close();
+                }
             }
             return new EmptyResultSet(totalCacheRows);
         }
