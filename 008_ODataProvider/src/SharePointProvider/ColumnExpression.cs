@@ -416,7 +416,7 @@ namespace SharePointProvider
 
 		public int GetPosition()
 		{
-			int num = this.position;
+			int num = (this.GetOwner() != null) ? this.GetOwner().GetPosition() : this.position;
 			return num;
 		}
 
