@@ -194,6 +194,7 @@ namespace SharePointProvider {
         SqlSubQueryExpression subQuery = (SqlSubQueryExpression)((SqlSubQueryColumn)column).GetExpr();
         if(subQuery != null) {
           // recursive call to resolve queries inside this one
+          SqlStatement outerStmt = this.stmt;
           try {
             // Columns of the inner query are resolved by this same visitor and its schemas. Any
             // failure there is rethrown as a ProviderException carrying the description of the
@@ -202,6 +203,9 @@ namespace SharePointProvider {
           }
           catch(Exception e) {
             throw new ProviderException("", ExceptionDescriber.Describe(e));
+          }
+          finally {
+            this.stmt = outerStmt;
           }
         }
         // always make the max column size big so we can not fail
@@ -265,7 +269,7 @@ namespace SharePointProvider {
         // excluded.
         if(!nativeTableName.ToLower().StartsWith("sys_")) {
           // only tables that do not start with 'SYS_' can use the "internalcolumnname" replacement.
-          if(nativeTableMetaData.ContainsColumn(meta.OriginalName)) {
+          if(nativeTableMetaData != null && nativeTableMetaData.ContainsColumn(meta.OriginalName)) {
             string internalName = nativeTableMetaData.GetColumnExtraInfo(meta.OriginalName, "internalcolumnname");
             if(!CamlHelpers.IsNullOrEmpty(internalName)) {
               meta.OriginalName = internalName;
@@ -338,6 +342,9 @@ namespace SharePointProvider {
 
     private void ResolveJoinColumn(int ordinal, SqlColumn column, TypedHashtable<string, ColumnFilter> schemaData) {
       string tableName = column.GetTableName();
+      if(CamlHelpers.IsNullOrEmpty(tableName)) {
+        tableName = this.initTableName;
+      }
       SqlTable table = this.stmt.GetResolvedTable(tableName);
       if(table != null) {
         tableName = table.GetValidName();
