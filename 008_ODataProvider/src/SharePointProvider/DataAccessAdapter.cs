@@ -82,7 +82,7 @@ namespace SharePointProvider {
 		public EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			// Column metadata comes from running SELECT * on the table through the cache and
 			// reading the result's metadata.
-			EvdeFen.Sql.SqlParser parser = EvdeFen.Sql.SqlParser.Parse("SELECT * FROM [" + table + "]"
+			EvdeFen.Sql.SqlParser parser = EvdeFen.Sql.SqlParser.Parse("SELECT * FROM [" + table.Replace("]", "]]") + "]"
 				);
 			EvdeFen.Sql.SQLQuery query = new EvdeFen.Sql.SQLQuery(parser, 1);
 			EvdeFen.Sql.IResultSet rs = ExecuteQuery(query, null, 2
