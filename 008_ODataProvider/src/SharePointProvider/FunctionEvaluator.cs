@@ -48,7 +48,7 @@ namespace SharePointProvider {
         public override int GetReturnType(ItemList<ISqlNode> child) {
             // The second child holds the target type name; it is read as a varchar only when it
             // can be evaluated up front.
-            JoinNode c=child.Get(1);
+            JoinNode c=(JoinNode)child.Get(1);
             if (c.HasExpression() && c is IColumnNode) {
                 SqlExpression se=((IColumnNode)c).GetSourceExpression();
                 if (se.IsEvaluatable()) {
