@@ -899,8 +899,8 @@ namespace SharePointProvider
                     else
                     {
 
-                        // Node kinds other than comparison, logical and NOT give null.
-                        result = null;
+                        // Node kinds other than comparison, logical and NOT give UnknownCondition.
+                        result = LogicalCondition.UnknownCondition;
                     }
                 }
             }
