@@ -190,10 +190,10 @@ namespace SharePointProvider
         /// </summary>
         private static object Marker = new object();
         /// <summary>
-        /// Static, so all builders with the same type arguments share it. It numbers rows read
+        /// Each builder keeps its own counter. It numbers rows read
         /// straight from the result set, and ResetSource sets it back to 0 on every rewind.
         /// </summary>
-        private static int rowCounter = 0;
+        private int rowCounter = 0;
 
         // ------------------------------------------------------------ Constructors
 
