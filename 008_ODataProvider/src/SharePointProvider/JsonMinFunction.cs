@@ -22,15 +22,17 @@ namespace SharePointProvider {
 
 			ValueList arrayValues = JsonSumFunction.SelectPathValues(argv);
 
-			// Starting at double.MaxValue means an empty selection returns double.MaxValue rather
-			// than null or 0.
+			// Starting at double.MaxValue; an empty selection returns null rather
+			// than 0.
 			double ret = double.MaxValue;
+			bool found = false;
 			foreach(Object o in arrayValues) {
 				String val = (String) o;
 				// Null or empty values are skipped rather than counted as zero.
 				if(!CamlHelpers.kn(val)) {
 					try {
 						double num = CamlHelpers.C(val, 0.0);
+						found = true;
 						if(num < ret) {
 							ret = num;
 						}
@@ -40,6 +42,9 @@ namespace SharePointProvider {
 				}
 			}
 
+			if(!found) {
+				return null;
+			}
 			return CamlHelpers.kB(ret);
 		}
 
