@@ -79,6 +79,9 @@ namespace SharePointProvider {
         /// </summary>
         private sealed class KeyList:RowBuilder, IRecordList, Row {
             private IRecordList next;
+
+            // Insertion order of a row key; zero for bound keys.
+            internal long order=0;
             
             public KeyList(int size):base(size) {
             }
@@ -103,6 +106,10 @@ namespace SharePointProvider {
                     // When all shared values match, the shorter key sorts first; for example a
                     // two-value key comes before a three-value key with the same first two values.
                     result=Length()-o.Length();
+                    KeyList k=o as KeyList;
+                    if (result==0&&k!=null&&order!=0&&k.order!=0) {
+                        result=order.CompareTo(k.order);
+                    }
                 }
 
                 return result;
@@ -128,6 +135,8 @@ namespace SharePointProvider {
             private ItemList<IColumnNode> columns;
 
             private OrderedMap<IColumnNode,DirtyFlag> map;
+
+            private long added=0;
 
             /// <summary>
             /// Key column order follows the map's insertion order, which sets sort priority.
@@ -176,6 +185,7 @@ namespace SharePointProvider {
 
             public void AddRow(Row c) {
                 IRecordList di=BuildKey(c);
+                ((KeyList)di).order=++added;
                 // Links the new key in right after its floor, or before its higher neighbour when
                 // nothing sorts lower, keeping the chain in sort order.
                 IRecordList es=FloorKey(di);
