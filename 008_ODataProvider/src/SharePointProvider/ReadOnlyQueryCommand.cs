@@ -36,7 +36,7 @@ namespace SharePointProvider
 			try
 			{
 				// The source result set is always closed, and a close failure is ignored.
-				result = new EmptyResultSet(CollectRows(resultSet), rowsAffected);
+				result = new EmptyResultSet((resultSet == null) ? new ItemList<IDataNode2>() : CollectRows(resultSet), rowsAffected);
 			}
 			finally
 			{
