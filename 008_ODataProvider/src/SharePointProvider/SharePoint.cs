@@ -186,7 +186,7 @@ namespace SharePointProvider {
           }
           
           if (isJoinSameTable) {
-            isJoinSameTable = HasRightJoinCondition(rightTable);
+            isJoinSameTable = HasRightJoinCondition(join.GetTable());
           }
         }
         
