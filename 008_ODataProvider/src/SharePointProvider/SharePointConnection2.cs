@@ -94,7 +94,7 @@ namespace SharePointProvider {
     /// <summary>
     /// A non-empty schema setting wins. Otherwise the property named by SchemaProperty, or
     /// "schema", is used. While closed, null falls back to "SharePoint". Once open, a null schema
-    /// with UpperCaseIdentifiers on throws on ToUpper.
+    /// with UpperCaseIdentifiers on becomes "".
     /// </summary>
     public String GetSchemaName() {
       String schema = this.GetSchemaSetting();
@@ -112,7 +112,7 @@ namespace SharePointProvider {
         schema = "SharePoint";
 
       if (this.IsUpperCaseIdentifiers())
-        schema = schema.ToUpper();
+        schema = (schema == null ? "" : schema.ToUpper());
 
       return schema;
     }
@@ -2099,7 +2099,7 @@ namespace SharePointProvider {
         System.Reflection.Assembly assembly = null;
         Assembly[] assemblies = AppDomain.CurrentDomain.GetAssemblies();
         for (int num = 0; num < assemblies.Length; num++) {
-          if (assemblies[num].FullName.StartsWith("System.Web"))
+          if (assemblies[num].GetName().Name == "System.Web")
             assembly = assemblies[num];
         }
 
