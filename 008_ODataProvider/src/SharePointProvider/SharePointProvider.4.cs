@@ -401,7 +401,7 @@ namespace SharePointProvider
 				int index;
 				// Property positions are one-based; the scan stops at the first Name that matches
 				// propertyName under CompareText.
-				for (index = 1; index < count; index++)
+				for (index = 1; index <= count; index++)
 				{
 					path.Truncate(baseLength);
 					path.Append("[");
@@ -416,7 +416,7 @@ namespace SharePointProvider
 				}
 				// When no Name matches, result is left with whatever it held before; callers pass
 				// a new empty builder.
-				if (index < count)
+				if (index <= count)
 				{
 					path.Truncate(baseLength);
 					path.Append("[");
