@@ -63,13 +63,13 @@ namespace SharePointProvider
 		// A parent "*" is replaced by one unaggregated node from each child column group, numbered
 		// from the star's own position so the child columns take its place in order.
 		if (x.Equals("*")) {
+		    int ab = w.cS();
 		    foreach (ColumnNodeMap.ColumnNodeGroup aa in f.Values) {
 			// A child group with two unaggregated nodes under one key is ambiguous for the parent
 			// and is rejected.
 			if (aa.HasMultipleUnaggregated()) {
 			    ThrowDuplicateColumn(w.mg(), w.mN());
 			}
-			int ab = w.cS();
 			c.RemoveNode(w);
 			foreach (IColumnNode ad in aa.GetNodes()) {
 			    if (ad.cA()) {
@@ -315,9 +315,9 @@ namespace SharePointProvider
 		IColumnNode aa = (IColumnNode)c;
 		int ab = -1;
 		if (aa.cr()) {
-		    // A purely numeric name is read as a 0-based index into the select list. ParseOrdinal
+		    // A purely numeric name is read as a 1-based position in the select list. ParseOrdinal
 		    // returns -1 when the text is not all digits or overflows int.
-		    ab = this.ParseOrdinal(aa.cH());
+		    ab = this.ParseOrdinal(aa.cH()) - 1;
 		}
 		if (ab < 0 && (aa.cr() || aa.cd() || aa.cJ())) {
 		    ab = FindColumnIndexByAlias(aa, f);
