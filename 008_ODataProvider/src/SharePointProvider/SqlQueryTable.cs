@@ -20,14 +20,17 @@ namespace SharePointProvider
             this.rewriter = new QueryRewriter2(this.P);
             this.rewriter.D(this.i, this.u);
             // The select is only rewritten when kn rejects the table name and a select exists; the
-            // metadata visit below still dereferences GetSelect unconditionally.
+            // metadata visit below also runs only when a select exists.
             bool flag = CamlHelpers.kn(this.table.GetName()) || (this.i.GetSelect() == null);
             if (!flag)
             {
                 this.G(QueryRewriter.T(this.i, this));
             }
             ColumnMetadataVisitor tx = new ColumnMetadataVisitor(this.P, this.rewriter, this.table.GetCatalog(), this.table.GetSchema(), this.table.GetName(), this.u);
-            this.i.GetSelect().Accept(tx);
+            if (this.i.GetSelect() != null)
+            {
+                this.i.GetSelect().Accept(tx);
+            }
         }
 
         protected internal override EvdeFen.Sql.IResultSet OpenResultSet()
