@@ -315,6 +315,9 @@ namespace SharePointProvider {
 				}
 				// Otherwise run a query
 				if (lastModified == null) {
+					if (reader != null) {
+						reader.Close();
+					}
 					sql = (provider.BuildRebuildSql(SqlParser.Parse("SELECT MAX(" + IdentifierQuoter.D(database.GetConnection(), timeColumn) + ") AS Max FROM [" + tableName + "]")));
 					log.fV(" ").fV(MessageFormatter.L("Executed cache query: [{0}]", sql));
 					reader = database.ExecuteReaderAt(sql, CommandBehavior.Default, null, 3);
@@ -486,11 +489,11 @@ namespace SharePointProvider {
 					batch.fV(",");
 				}
 				batch.fV(IdentifierQuoter.D(database.GetConnection(), others.cf(idx).GetColumnName()));
-				// A group is closed when the index is a nonzero multiple of (126 - keyCount), or
-				// at the last column. For example, with 1 key and 300 non-key columns, groups
-				// close after indexes 125, 250 and 299.
-				int position = idx % (maxColumns - keyCount);
-				if (position == 0 && idx > 0 || idx == others.e() - 1) {
+				// A group is closed after every (126 - keyCount) columns, or at the last column.
+				// For example, with 1 key and 300 non-key columns, groups close after indexes
+				// 124, 249 and 299.
+				int position = (idx + 1) % (maxColumns - keyCount);
+				if (position == 0 || idx == others.e() - 1) {
 					batches.Add(batch.ToString());
 					batch.n(0);
 				}
