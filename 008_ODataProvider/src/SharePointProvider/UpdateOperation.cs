@@ -127,7 +127,7 @@ namespace SharePointProvider
 					// changed statement is then validated.
 					if (new TableModifier(u, I(), true).Modify(this.i))
 						this.G(this.i);
-					ValidateCriteria(this.i.GetUpdate(), u);
+					ValidateCriteria(this.i.GetStatement(), u);
 				}
 			}
 		}
@@ -633,7 +633,7 @@ namespace SharePointProvider
 				if (rows != null && rows.e() > 0)
 				{
 					IDataNode2 first = rows.cf(0);
-					if (filter != null && i.GetSelect().GetColumns().Size() > 0)
+					if (filter != null)
 					{
 						foreach (SqlColumn column in i.GetSelect().GetColumns())
 						{
@@ -659,7 +659,7 @@ namespace SharePointProvider
 					else
 					{
 						// This error is raised only when rows are cached but the table has no
-						// column filter or the SELECT names no columns.
+						// column filter.
 						string message = ExceptionFactory.O("The table '{0}' was not found in the metadata database.", new object[] { tableName });
 						throw new ProviderException("", message);
 					}
@@ -732,10 +732,12 @@ namespace SharePointProvider
 					text.fV(" AND ");
 				
 				string name = filter.W(index);
-				text.fV("[").fV(name).fV("] = ");
-
 				System.Type type = TypeMapper.I(filter.q(index));
-				text.fV(FormatKeyValue(row.FindText(name), type));
+				string value = FormatKeyValue(row.FindText(name), type);
+				text.fV("[").fV(name).fV(value == null ? "] IS NULL" : "] = ");
+
+				if (value != null)
+					text.fV(value);
 
 				first = false;
 			}
@@ -746,7 +748,7 @@ namespace SharePointProvider
 
 		private static string FormatKeyValue(string value, System.Type type)
 		{
-			// A null value returns null, and appending it adds no text after the equals sign.
+			// A null value returns null, and the caller writes IS NULL for it.
 			if (value == null)
 				return null;
 
