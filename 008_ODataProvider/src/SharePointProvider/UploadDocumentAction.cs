@@ -58,7 +58,7 @@ namespace SharePointProvider
 
             // The ID is asked for whenever metadata is given, since the follow-up update needs it
             // even if ReturnID is false.
-            if (attribCount > 0)
+            if (attribCount > 0 || returnId)
             {
                 parameters.AddEntry("ReturnID", "True");
             }
