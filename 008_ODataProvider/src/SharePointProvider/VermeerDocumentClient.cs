@@ -842,7 +842,7 @@ namespace SharePointProvider {
           while (metaReader.P())
           {
             line.e(metaReader.v());
-            if (line.mP("_dlc_DocId"))
+            if (line.mP("_dlc_DocId:"))
             {
               line.X(14);
               documentId.my(line);
@@ -1138,8 +1138,8 @@ namespace SharePointProvider {
 
         PathBuilder loutIV = new PathBuilder();
 
-        EncodeBytes(encryptionIv.n(), loutKey);
-        EncodeBytes(encryptionKey.n(), loutIV);
+        EncodeBytes(encryptionKey.n(), loutKey);
+        EncodeBytes(encryptionIv.n(), loutIV);
 
         lmr.b(loutKey.n());
         lmr.L(loutIV.n());
@@ -1259,8 +1259,8 @@ namespace SharePointProvider {
           EnsureLibrary();
           return libraryUrl.e();
         }
-        // Setting LibraryName writes the resolved URL directly, so no lookup is done for it later.
-        libraryUrl.e(property.q());
+        // Setting LibraryName stores the name, and its URL is resolved on first use.
+        SetLibraryName(property.q());
 
       }else if (property.n("ViewId")){
         if (property.L()){
