@@ -885,8 +885,8 @@ namespace System.Data.CData.SharePoint {
     /// <summary>
     /// Resets every field to the same value as its DefaultValue attribute. These literals must stay
     /// in step with the attributes and with the values in Remove. Otherwise the property grid shows
-    /// non-default values as default, or the reverse. The base dictionary is not touched here, so
-    /// entries already written by SetValue remain.
+    /// non-default values as default, or the reverse. The base dictionary is emptied here as well,
+    /// so no entry written earlier by SetValue remains.
     /// </summary>
     public override void Clear() {
       _AuthCookie = "";
@@ -939,6 +939,7 @@ namespace System.Data.CData.SharePoint {
       _UseSimpleNames = false;
       _UseSSO = false;
       _Verbosity = "1";
+      base.Clear();
 
       // Dropping the dictionary discards stored extra settings. The UndocumentedProperties getter
       // recreates it empty on the next access.
