@@ -125,7 +125,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         if (i < 19)
           current.Ft((0 == current.q() ? id : "," + id));
         else
-          overflow.Ft((0 == overflow.q() ? id : "," + id));
+          overflow.Ft((0 == overflow.q() ? "'" + id + "'" : ",'" + id + "'"));
         }
       entityIds = current.ToString();
       }
@@ -163,7 +163,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         // Only the last row carries the overflow ids, so the caller can request the remaining
         // entities as the next page.
         if(i == rows.w()-1 && overflow.q() > 0)
-          Connection.yL("nextpage", overflow.ToString());
+          Connection.yL("nextpage", "(" + overflow.ToString() + ")");
         Connection.Ws();
 
         }
