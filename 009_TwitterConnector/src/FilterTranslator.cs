@@ -93,9 +93,10 @@ namespace Twitter.Connector
 	  			rightExpression = ((SqlCondition) rightExpression).GetLeft();
 	  		}
 	  		
-	  		// A NOT on the right side stops the whole subtree without an error or a change to the
+	  		// A NOT on the right side stops the whole subtree without an error and clears the
 	  		// pushdown flag.
 	  		if ((rightExpression is SqlConditionNot)) {
+	  			this.pushdownSupported = false;
 	  			return;
 	  		}
 	  		
@@ -379,8 +380,9 @@ namespace Twitter.Connector
 	  		}
 	  		else
 	  		{
-	  			// With enhanced SQL on, an unsupported operator is skipped silently and the
-	  			// pushdown flag stays unchanged.
+	  			// With enhanced SQL on, an unsupported operator is skipped and the pushdown
+	  			// flag is cleared.
+	  			this.pushdownSupported = false;
 	  			if ((!this.enhancedSqlSupport))
 	  			{
 	  				throw new ConnectorException("TwitterAttributeBuilder", "The " + columnName + " column does not support the " + operatorText + " operator unless the SupportEnhancedSql option is enabled.");
