@@ -704,11 +704,14 @@ namespace Twitter.Connector {
                 var isTable = StringHelper.PB("TABLE", info.GetTableType());
                 if (customTables != null) {
                     foreach (CustomColumnMapping map in customTables) {
-                        col.Add(isTable ? info.GetExtraInfo(map.ExtraInfoKey) : null);
+                        col.Add(isTable ? info.GetExtraInfo(map.ExtraInfoKey) : GetExtraInfoByName(info, customViews, map));
                     }
                 }
                 if (customViews != null) {
                     foreach (CustomColumnMapping map in customViews) {
+                        if (customTablesViews != null && !customTablesViews.Contains(map)) {
+                            continue;
+                        }
                         col.Add(isTable ? null : info.GetExtraInfo(map.ExtraInfoKey));
                     }
                 }
@@ -717,6 +720,17 @@ namespace Twitter.Connector {
                 ret.Add(row);
             }
             return ret;
+        }
+
+        private static string GetExtraInfoByName(TableInfo info, IResultSink<CustomColumnMapping> mappings, CustomColumnMapping target) {
+            if (mappings != null) {
+                foreach (CustomColumnMapping map in mappings) {
+                    if (map.IsSameName(target)) {
+                        return info.GetExtraInfo(map.ExtraInfoKey);
+                    }
+                }
+            }
+            return null;
         }
 
         private static void EnsureCustomTables() {
@@ -1539,6 +1553,7 @@ namespace Twitter.Connector {
                     int count = 0;
 
                     sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                     sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                     sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
                     sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
@@ -1880,6 +1895,7 @@ namespace Twitter.Connector {
                 try {
                     access = access.GetNext();
                 } catch (Exception e) {
+                    break;
                 }
             }
             return ret;
