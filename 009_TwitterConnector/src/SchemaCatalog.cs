@@ -1392,7 +1392,7 @@ namespace Twitter.Connector {
 		public string Lookup(string/*!*/ sTableName) {
 			  string rc = null;
 			  if (!string.IsNullOrEmpty (sTableName)) {
-				  string T = sTableName.ToUpper ();
+				  string T = sTableName.ToUpperInvariant ();
 				  // ContainsKey is checked first, so M is only ever called for a key that exists.
 				  if (this.scripts.ContainsKey (T)) rc = this.scripts.M (T);
 			  }
