@@ -95,7 +95,7 @@ internal class TwitterAuthCommand : ICommand
                     ItemBag parameters = connector.ExtraParameters();
                     parameters.E("grant_type", "client_credentials");
                     connector.ExtraParameters(parameters);
-                    connector.LastError("client");
+                    connector.LastError("client_credentials");
                     OAuthFlow.q((OAuthSettings)connector, context, true, 0);
                 }
 
