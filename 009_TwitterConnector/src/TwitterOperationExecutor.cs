@@ -155,7 +155,9 @@ namespace Twitter.Connector{
           // A timeout ends the stream quietly: it is closed and dropped and the rows already
           // received stand; any other error is rethrown.
           if (StringHelper.KL(ex).ToLower().Contains("timeout")) {
-            this.stream.Le();
+            if (this.stream != null) {
+              this.stream.Le();
+            }
             this.stream = null;
           }
                else {
@@ -233,7 +235,7 @@ namespace Twitter.Connector{
               this.OperationName = "twitterListShow";
             } else if (!StringHelper.Ry(context.WQ("member_id")) || !StringHelper.Ry(context.WQ("member_screen_name"))) {
               this.OperationName = "twitterListMemberships";
-            } else if ((StringHelper.Ry(context.WQ("subscriber_id")) || StringHelper.Ry(context.WQ("subscriber_screen_name"))) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret))) {
+            } else if ((StringHelper.Ry(context.WQ("subscriber_id")) && StringHelper.Ry(context.WQ("subscriber_screen_name"))) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret))) {
               throw ErrorMessages.CreateException("Operation", "You must specify the Subscriber, Member, Owner, or ListId fields to retrieve Lists with application-only authentication.", new object[0]);
             }
 
@@ -372,7 +374,7 @@ namespace Twitter.Connector{
         } else if (this.Query.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
           if (!this.Connection.bx("supportenhancedsql", true) || this.Query.GetSelect().GetCriteria() == null) {
             if (this.RowLimit > 0) {
-              if (this.Query.GetSelect().GetLimit() < this.RowLimit) {
+              if (this.Query.GetSelect().GetLimit() > 0 && this.Query.GetSelect().GetLimit() < this.RowLimit) {
                 this.RowLimit = this.Query.GetSelect().GetLimit();
               }
             } else {
