@@ -129,7 +129,7 @@ namespace Twitter.Connector
 
         /// <summary>
         /// Key columns go to the WHERE clause and the rest to SET, both named "@" plus the column
-        /// name. If no column is a key, no criteria are set.
+        /// name. If no column is a key, an exception is thrown.
         /// </summary>
         protected internal string BuildUpdateQuery(SqlTable sqlTable, ColumnInfo[] columns)
         {
@@ -150,6 +150,9 @@ namespace Twitter.Connector
                     SqlGeneralColumn item = new SqlGeneralColumn(columnInfo.GetColumnName(), new SqlValueExpression("@" + text));
                     sqlCollection.Add(item);
                 }
+            }
+            if (whereClause == null) {
+                throw new InvalidOperationException("No key column is defined for the update.");
             }
             sqlUpdateStatement.SetColumns(sqlCollection);
             sqlUpdateStatement.SetTable(sqlTable);
