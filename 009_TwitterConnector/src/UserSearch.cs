@@ -58,7 +58,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					nextPage = "2";
+					nextPage = (Math.Max(page, 1) + 1).ToString();
 				}
 				RequestInfo request = new RequestInfo(info);
 				RequestBuilder builder = new RequestBuilder(request);
