@@ -162,7 +162,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 					viewName=ODataRequestBuilder.TruncateToMaxLength(useSimpleNames?StringHelper.bf(viewName):viewName);ValueList<ColumnMetadata> columns=new ValueList<ColumnMetadata>();
 					// Inherited columns of the target type are collected before its own
 					// properties.
-					TableSchema target=FindEntityType(model,relation,!StringHelper.GD(relation.Category)?relation.Category:entitySet.Parent.Description);CollectNestedColumns(columns, model,entitySet.Name, target, null, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
+					TableSchema target=FindEntityType(model,relation,!StringHelper.GD(relation.Category)?relation.Category:entitySet.Parent.Description);if(target==null)continue;CollectNestedColumns(columns, model,entitySet.Name, target, null, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
 					foreach(SortInfo property in target.Columns)AddNestedProperty(columns, model, entitySet.Name, target, property, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
 					// Parent link columns are added only for entity sets that are not hidden.
 					if(!entitySet.IsHidden)AddNavigationLinks(model, entitySet.Name, target, viewName, columns, entitySet.Parent);
