@@ -274,6 +274,9 @@ namespace ceo190K {
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
                         VzX target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
+                        if (target == null) {
+                            continue;
+                        }
                         this.AddBaseTypeColumns(columns, metadata, link.K, target, null, "", "", true, viewName, new INq<string, bool>(), target.M);
 
                         foreach (gEm property in target.K) {
