@@ -510,13 +510,18 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private string BuildAuthorizationString(string HttpMethod, string URL, int accesstype) {
 			
-			//Add any required data to our parameters
+			//Add any required data to our parameters; timestamp, nonce and signature are renewed
+			//on every call
+			int OldSignature = ContainsKeyValue("oauth_signature", true);
+			if (OldSignature >= 0) {
+				m_Hashtable.RemoveAt(OldSignature);
+			}
 			AddParamIfMissing("oauth_token", Token);
 			AddParamIfMissing("oauth_version", GetVersion());
 			AddParamIfMissing("oauth_signature_method", GetSignatureMethod());
 			AddParamIfMissing("oauth_consumer_key", ConsumerKey);
-			AddParamIfMissing("oauth_timestamp", ""+GenerateTimeStamp());
-			AddParamIfMissing("oauth_nonce", AL.K());
+			AddOrUpdateParam("oauth_timestamp", ""+GenerateTimeStamp());
+			AddOrUpdateParam("oauth_nonce", AL.K());
 
 			// '+' is protected as %2B before decoding so a literal plus in the secret survives
 			// into the key.
@@ -552,7 +557,8 @@ namespace System.Data.CData.OAuthUtilities {
 				}    
 				else if(SignatureMethod == RSA_SHA1){
 					// With no key bytes set, the signer's output from the certificate store is
-					// kept in StrPrivateKey and then sent as the signature.
+					// sent as the signature.
+					byte[] Signature = StrPrivateKey;
 					if (StrPrivateKey == null) {
 						gzt Signer = new gzt();
 						Signer.B(GetSignatureBaseString(HttpMethod, URL));
@@ -563,10 +569,10 @@ namespace System.Data.CData.OAuthUtilities {
 						Signer.r(CertStorePassword);
 						Signer.V(AL.tN(CertSubject, "*"));
 						Signer.j();
-						StrPrivateKey = Signer.p();
+						Signature = Signer.p();
 					}
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(StrPrivateKey));
+						AddParamIfMissing("oauth_signature", AL.fN(Signature));
 					}
 					catch(Exception) {
 						throw gEt.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
@@ -779,10 +785,8 @@ namespace System.Data.CData.OAuthUtilities {
 			IN HttpPostData = new IN(HttpConfigObj);
 
 			if(UsingBasicAuth) {
-				// Basic auth forces the client grant, so the Authorization header is cleared after
-				// the request.
+				// The Authorization header is cleared after the request.
 				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
-				AccessTokenGrantType = CLIENT;
 			}
 			HttpPostData.S((IE)new NullOAuthEventHandler());
 			if(!AL.fM(DataForm))
@@ -844,8 +848,8 @@ namespace System.Data.CData.OAuthUtilities {
 						}
 					}
 	  
-					if (!UsingBasicAuth) {
-						if(SendClientCredentials){
+					if (!UsingBasicAuth || AccessTokenGrantType != CLIENT) {
+						if(SendClientCredentials && !UsingBasicAuth){
 							AddParamIfMissing("client_id", ConsumerKey);
 							if (UseHash) {
 								if (AccessTokenGrantType != REFRESHTOKEN) {
@@ -872,7 +876,7 @@ namespace System.Data.CData.OAuthUtilities {
 								throw gEt.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
-							if (UseHash) {
+							if (UseHash && !UsingBasicAuth) {
 								AddParamIfMissing("hash", SHA256(ConsumerSecret + "|" + RefreshToken));
 							}
 						}
@@ -940,7 +944,7 @@ namespace System.Data.CData.OAuthUtilities {
 				// The request text is saved before r() clears the post data.
 				m_Request = HttpPostData.M();
 				// A Basic header must not carry over onto later calls that reuse this config.
-				if( AccessTokenGrantType == CLIENT) {
+				if( UsingBasicAuth) {
 					HttpConfigObj.xS("");
 				}
 				HttpPostData.r();
