@@ -57,7 +57,7 @@ namespace ceo190K {
 				dcy.Ul("other:TableHref", href);
 				dcy.Ul("other:TableKind", kind);
 				dcy.Ul("other:ContentType", contentType);
-				if (allowResourceUrl && AL.tN(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+				if (allowResourceUrl && !AL.fM(row.nX("href")) && AL.tN(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
 					dcy.Ul("other:IsResourceURL", "true");
 					dcy.Ul("Description", "The ResourceUrl table.");
 				} else {
