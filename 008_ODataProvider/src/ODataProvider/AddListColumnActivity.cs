@@ -61,6 +61,7 @@ public void WriteBulkFlagged(byte[] data, string first, string second, string th
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void WriteBulkLabel(string text) {
