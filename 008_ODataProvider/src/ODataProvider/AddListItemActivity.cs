@@ -101,13 +101,14 @@ public void WriteNumbered(int index,string text) {
 public void WriteTriple(int index,string first,string second,string third) {
 }
 /// <summary>
-/// Only the certificate callback does work; any failure while checking leaves the earlier accept
-/// decision unchanged.
+/// Only the certificate callback does work; any failure while checking rejects the
+/// certificate.
 /// </summary>
 public void WritePacked(byte[]data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception){
+accepted[0]=false;
 }
 }
 public void WriteTail(string text) {
