@@ -104,6 +104,7 @@ namespace ODataProvider{
 			}
 			catch (Exception)
 			{
+				e[0] = false;
 			}
 		}
 
