@@ -56,12 +56,13 @@ public void xt(string first, string second, string third, string fourth, string 
 public void J(string name, bool flag, string first, string second, long number, string third) {
 }
 /// <summary>
-/// A failure while checking the certificate is swallowed, so the incoming accept value stands.
+/// A failure while checking the certificate is swallowed and the certificate is rejected.
 /// </summary>
 public void OnResponseData(byte[] data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void OnWarning(string text) {
