@@ -55,12 +55,13 @@ public void xt(string first, string second, string third, string fourth, string 
 public void J(string name, bool flag, string first, string second, long number, string third) {
 }
 /// <summary>
-/// Exceptions while checking are swallowed, leaving the prior accept decision.
+/// Exceptions while checking are swallowed and the certificate is rejected.
 /// </summary>
 public void OnResponseData(byte[] data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void OnWarning(string text) {
