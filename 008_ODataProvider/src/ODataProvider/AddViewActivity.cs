@@ -50,12 +50,13 @@ return "<mirorel:info description='Adds a document to the specified document lib
 public void IJ(int index,string text){
 }
 /// <summary>
-/// A checking error is swallowed and the incoming accept flag is kept.
+/// A checking error is swallowed and the certificate is rejected.
 /// </summary>
 public void OnResponseData(byte[] data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void OnWarning(string text) {
