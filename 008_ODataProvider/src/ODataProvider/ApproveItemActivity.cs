@@ -61,12 +61,13 @@ public void WriteNumbered(int index,string text) {
 public void WriteTriple(int index,string first,string second,string third) {
 }
 /// <summary>
-/// A failure while checking is swallowed, keeping the prior accept decision.
+/// A failure while checking is swallowed and the certificate is rejected.
 /// </summary>
 public void WritePacked(byte[]data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception){
+accepted[0]=false;
 }
 }
 public void WriteTail(string text) {
