@@ -52,12 +52,13 @@ public void SetIndent(int indent) {
 public void WriteNamed(int index, string text) {
 }
 /// <summary>
-/// A checking error is swallowed, so the accept flag keeps its incoming value.
+/// A checking error is swallowed and the certificate is rejected.
 /// </summary>
 public void WriteFlagged(byte[]data,string first,string second,string third,bool[]accepted){
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void WriteLabel(string text) {
