@@ -94,12 +94,13 @@ public void WriteBulkPair(string first, string second) {
 public void WriteBulkQuad(string first, string second, string third, string fourth) {
 }
 /// <summary>
-/// A checking error is swallowed, so the accepted flag keeps its incoming value.
+/// A checking error is swallowed and the certificate is rejected.
 /// </summary>
 public void WriteBulkFlagged(byte[] data, string first, string second, string third, bool[] accepted) {
 try {
 accepted[0]=CertificateFilter.F(context,data,accepted[0]);
 }catch(System.Exception) {
+accepted[0]=false;
 }
 }
 public void WriteBulkLabel(string text) {
