@@ -78,6 +78,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
+				accepted[0] = false;
 			}
 		}
 
