@@ -70,6 +70,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
+				accepted[0] = false;
 			}
 		}
 
