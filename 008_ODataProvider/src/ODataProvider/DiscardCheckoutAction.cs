@@ -72,7 +72,7 @@ namespace ODataProvider
         }
         /// <summary>
         /// Lets the configured sslcert input decide whether the server certificate is accepted;
-        /// exceptions are swallowed.
+        /// exceptions are swallowed and the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept)
         {
@@ -82,6 +82,7 @@ namespace ODataProvider
             }
             catch (Exception)
             {
+                accept[0] = false;
             }
         }
         public void WriteLabel(string label)
