@@ -61,8 +61,8 @@ namespace ODataProvider
         {
         }
         /// <summary>
-        /// Certificate hook; the sslcert input decides, and a thrown exception keeps the writer's
-        /// own verdict.
+        /// Certificate hook; the sslcert input decides, and a thrown exception rejects the
+        /// certificate.
         /// </summary>
         public void WritePacked(byte[] certificate, string subject, string issuer, string status, bool[] accept)
         {
@@ -72,6 +72,7 @@ namespace ODataProvider
             }
             catch (Exception)
             {
+                accept[0] = false;
             }
         }
         public void WriteTail(string text)
