@@ -79,7 +79,7 @@ namespace ODataProvider
         {
         }
         /// <summary>
-        /// Server certificate check driven by the sslcert input; errors leave accept[0] unchanged.
+        /// Server certificate check driven by the sslcert input; errors reject the certificate.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept)
         {
@@ -89,6 +89,7 @@ namespace ODataProvider
             }
             catch (Exception)
             {
+                accept[0] = false;
             }
         }
         public void WriteLabel(string label)
