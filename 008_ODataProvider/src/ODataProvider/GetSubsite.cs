@@ -58,7 +58,9 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   public void WriteBulkFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
       accept[0]=CertificateFilter.F(this.context,data,accept[0]);
-    } catch (Exception) {}
+    } catch (Exception) {
+      accept[0]=false;
+    }
   }
   public void WriteBulkLabel(string label) {
   }
