@@ -103,6 +103,7 @@ namespace ODataProvider{
 			}
 			catch (Exception)
 			{
+				e[0] = false;
 			}
 		}
 
@@ -190,6 +191,7 @@ namespace ODataProvider{
 			}
 			catch (Exception)
 			{
+				e[0] = false;
 			}
 		}
 
