@@ -90,7 +90,9 @@ namespace ODataProvider
 		{ 
             try {
                 cancelflag[0] = CertificateFilter.F(rsbevent, data, cancelflag[0]);
-            } catch (System.Exception) { }
+            } catch (System.Exception) {
+                cancelflag[0] = false;
+            }
         }
 
 		public void WriteTail(String asyncid) { }
