@@ -205,7 +205,7 @@ namespace ODataProvider
         }
 
         /// <summary>
-        /// Certificate check hook; any exception leaves accept[0] as the writer set it.
+        /// Certificate check hook; any exception rejects the certificate.
         /// </summary>
         public void WriteBulkFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept)
         {
@@ -215,6 +215,7 @@ namespace ODataProvider
             }
             catch (Exception)
             {
+                accept[0] = false;
             }
         }
 
