@@ -78,7 +78,9 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
   public void WriteFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
       accept[0]=CertificateFilter.F(context,data,accept[0]);
-    } catch (Exception) {}
+    } catch (Exception) {
+      accept[0]=false;
+    }
   }
   public void WriteLabel(string label) {
   }
