@@ -152,6 +152,7 @@ namespace ODataProvider
             }
             catch (Exception)
             {
+                accept[0] = false;
             }
         }
         public void WriteTail(string text)
