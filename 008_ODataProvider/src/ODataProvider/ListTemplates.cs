@@ -49,7 +49,9 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
   public void WriteBulkFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
       accept[0]=CertificateFilter.F(context,data,accept[0]);
-    } catch (Exception) {}
+    } catch (Exception) {
+      accept[0]=false;
+    }
   } // WriteBulkFlagged
   public void WriteBulkLabel(string label) {
   } // WriteBulkLabel
