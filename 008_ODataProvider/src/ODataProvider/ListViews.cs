@@ -111,7 +111,9 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
       accept[0]=CertificateFilter.F(context,data,accept[0]);
-    } catch (Exception) {}
+    } catch (Exception) {
+      accept[0]=false;
+    }
   } // OnDownloadChunk
   public void OnMessage(string message) {
   } // OnMessage
