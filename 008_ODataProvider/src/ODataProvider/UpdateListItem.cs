@@ -151,7 +151,7 @@ namespace ODataProvider
 		}
 		/// <summary>
 		/// Certificate check callback: the filter decides whether the server certificate is
-		/// accepted, and if the filter throws, the earlier decision in accepted[0] stands.
+		/// accepted, and if the filter throws, the certificate is rejected.
 		/// </summary>
 		public void WritePacked(byte[] data, string first, string second, string third, bool[] accepted)
 		{
@@ -161,7 +161,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
-
+				accepted[0] = false;
 			}
 		}
 
