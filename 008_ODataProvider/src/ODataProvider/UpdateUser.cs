@@ -87,8 +87,7 @@ namespace ODataProvider
 
 		}
 		/// <summary>
-		/// Certificate check callback; a failing filter leaves the earlier decision in accepted[0]
-		/// unchanged.
+		/// Certificate check callback; a failing filter rejects the certificate.
 		/// </summary>
 		public void ApplyResponseFilter(byte[] data, string first, string second, string third, bool[] accepted)
 		{
@@ -98,7 +97,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
-
+				accepted[0] = false;
 			}
 		}
 
