@@ -86,7 +86,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
-
+				accepted[0] = false;
 			}
 		}
 
