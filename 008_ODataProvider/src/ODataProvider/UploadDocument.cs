@@ -139,7 +139,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
-
+				accepted[0] = false;
 			}
 		}
 
