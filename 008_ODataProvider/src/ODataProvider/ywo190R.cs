@@ -75,14 +75,14 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 		public void IL(int code, string message) {
 		}
 		/// <summary>
-		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
-		/// value the caller passed in.
+		/// Any exception from the certificate filter is swallowed and the certificate is rejected.
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
 				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
+				accept[0] = false;
 			}
 		}
 		public void OnMessage(string message) {
@@ -184,14 +184,14 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 		public void WriteNumberedBulk(int number, string text) {
 		}
 		/// <summary>
-		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
-		/// value the caller passed in.
+		/// Any exception from the certificate filter is swallowed and the certificate is rejected.
 		/// </summary>
 		public void WriteBulkFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
 				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
+				accept[0] = false;
 			}
 		}
 		public void WriteBulkLabel(string label) {
@@ -398,14 +398,14 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 		public void IQ(int code, string message) {
 		}
 		/// <summary>
-		/// Any exception from the certificate filter is swallowed. In that case accept[0] keeps the
-		/// value the caller passed in.
+		/// Any exception from the certificate filter is swallowed and the certificate is rejected.
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
 				accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
+				accept[0] = false;
 			}
 		}
 		public void OnMessage(string message) {
