@@ -530,6 +530,7 @@ namespace ODataProvider {
           url = TextHelper.a( url, 0, url.IndexOf( '|' ) );
         } else {
           url = TextHelper.a( url, 11 );
+          pendingLink = "";
         }
       }
 
