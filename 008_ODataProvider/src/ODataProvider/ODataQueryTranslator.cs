@@ -1097,13 +1097,13 @@ namespace ODataProvider {
 
 										// Reverse the query operator when reversing the criteria.
 										if(operatorName.Equals("gt")==true)
-											operatorName = "le";
-										else if(operatorName.Equals("ge")==true)
 											operatorName = "lt";
+										else if(operatorName.Equals("ge")==true)
+											operatorName = "le";
 										else if(operatorName.Equals("lt")==true)
-											operatorName = "ge";
-										else if(operatorName.Equals("le")==true)
 											operatorName = "gt";
+										else if(operatorName.Equals("le")==true)
+											operatorName = "ge";
 									}
 
 									// LIKE on a collection is an equality check.
