@@ -99,10 +99,10 @@ namespace ODataProvider
             else if (this.reader_format == -1)
             {
                xmlreader.WriteChars(text, index, count);
-               // Checked again after WriteChars because the parser callbacks it fires can move
-               // reader_format to 1 mid-chunk; once the closing feed or entry tag has been seen,
-               // the chunk is no longer appended to the buffer.
-               if (this.reader_format == -1)
+               // Checked again after WriteChars: the chunk is buffered only if the parser callbacks
+               // it fires found the root feed or entry (reader_format moved off -1), even when the
+               // closing tag is in the same chunk.
+               if (this.reader_format != -1)
                   bulk_builder.vQ(new string(text, index, count));
             }
 
@@ -258,6 +258,15 @@ namespace ODataProvider
 
                FlushRow();
                i++;
+            }
+
+            if (exception != null)
+            {
+               if (exception is CompileException)
+               {
+                  throw (CompileException)exception;
+               }
+               throw new CompileException("TablesReader", StringHelper.WL(exception));
             }
          }
       }
