@@ -319,6 +319,10 @@ namespace ceo190K {
 					}
 					CommitRow();
 				}
+				p = lastError == null;
+				if (!p) {
+					throw lastError is bA ? (bA)lastError : new bA("TablesReader", AL.QK(lastError));
+				}
 			}
 		}
 
