@@ -50,6 +50,7 @@ namespace ODataProvider{
 					text5 = (text5.EndsWith("/") ? text5 : (text5 + "/"));
 					this.context.LD("url", text5 + stateEnumeratorEnclosure.GetStringJq());
 					this.context.LD("success", "True");
+					this.context.LD("result", "True");
 					this.context.Qy();
 					return;
 				}
