@@ -863,7 +863,7 @@ namespace SharePointProvider
 					
 					// Raw XML columns keep the attribute as name="value" text and skip name
 					// mapping.
-					System.String[] rawxml = this.Provider.BN().ff("rawxml#");
+					System.String[] rawxml = (this.Provider != null) ? this.Provider.BN().ff("rawxml#") : new System.String[0];
 					for (counter = 0; counter < rawxml.Length; counter++)
 					{
 						FillNextLevelColumn((System.String) nextXPath.a(xpPosition), this.Provider.BQ(rawxml[counter]), true, counter, columns);
