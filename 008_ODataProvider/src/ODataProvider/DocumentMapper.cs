@@ -450,7 +450,7 @@ public EventQueue ReadRecords(string d){
 				MoveTo((string)k.vJ(n));
 				this.AddAttributeValues(p, "@", false, 0, q);
 			}
-			string[] x = DataSource.Qt().Do("rawxml#");
+			string[] x = DataSource != null ? DataSource.Qt().Do("rawxml#") : new string[0];
 			for(int v = 0; v < x.Length; v++){
 				this.AddAttributeValues((string)k.vJ(n), DataSource.DL(x[v]), true, v, q);
 			}
