@@ -360,7 +360,7 @@ namespace ODataProvider {
                 path.K("/Property");
                 int baseLength = path.b();
                 int index;
-                for(index = 1; index < count; index = index+1) {
+                for(index = 1; index <= count; index = index+1) {
                     path.KO(baseLength);
                     path.K("[");
                     path.P(index);
@@ -371,7 +371,7 @@ namespace ODataProvider {
                         break;
                     }
                 }
-                if(index < count) {
+                if(index <= count) {
                     path.KO(baseLength);
                     path.K("[");
                     path.P(index);
