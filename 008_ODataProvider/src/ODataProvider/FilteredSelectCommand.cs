@@ -38,9 +38,8 @@ namespace ODataProvider
 				{
 					// Row 0 of the cached list is used as the last row.
 					BuilderState lastRow = rows.Cy(0);
-					// A missing resolver or an empty column list raises "table not found", even
-					// when the real cause is an empty select list.
-					if (resolver != null && t.GetSelect().GetColumns().Size() > 0)
+					// A missing resolver raises "table not found".
+					if (resolver != null)
 					{
 						foreach (SqlColumn column in t.GetSelect().GetColumns())
 						{
@@ -129,7 +128,7 @@ namespace ODataProvider
 						sql.vQ(" AND ");
 					}
 					string name = resolver.i(i);
-					sql.vQ("[").vQ(name).vQ("] = ");
+					sql.vQ("[").vQ(name).vQ(row.Dk(name) == null ? "] IS NULL" : "] = ");
 					bool quoted;
 					// These type codes are written unquoted; all other codes are quoted and
 					// escaped.
@@ -149,7 +148,7 @@ namespace ODataProvider
 						quoted = true;
 						break;
 					}
-					if (!quoted)
+					if (!quoted || row.Dk(name) == null)
 					{
 						sql.vQ(row.Dk(name));
 					}
