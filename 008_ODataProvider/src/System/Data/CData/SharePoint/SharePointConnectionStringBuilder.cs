@@ -10,7 +10,7 @@ namespace System.Data.CData.SharePoint {
   /// <summary>
   /// The class is split into typed fields, which are the values callers read, and the base
   /// dictionary, which records which keys were set explicitly. Every property setter updates both,
-  /// and Clear resets only the fields.
+  /// and Clear resets both.
   /// </summary>
   [DefaultProperty("URL")]
   [TypeConverter(typeof(SharePointConnectionStringBuilderPropertySorter))]
@@ -2152,7 +2152,7 @@ namespace System.Data.CData.SharePoint {
         return true;
       }
       else if (key.StartsWith("_persist_")) {
-        UndocumentedProperties[key] = Convert.ToString(value);
+        value = UndocumentedProperties.ContainsKey(key) ? UndocumentedProperties[key] : null;
         return true;
       }
       // A false result here becomes an ArgumentException in the indexer getter.
