@@ -1938,6 +1938,7 @@ namespace ceo190K {
 					queryStatsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
 					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
