@@ -1480,6 +1480,7 @@ namespace FacebookConnector {
 					// Only Id passes true in the eighth argument position in this layout.
 					// IsRunning and AffectedRows pass false in the ninth.
 					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
 					queryStatsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
