@@ -1880,6 +1880,7 @@ namespace GoogleCalendarProvider
                     queryStatsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
                     int ordinal = 0;
                     queryStatsColumns.Add(ColumnFilter.B("EvdeFen", "GoogleCalendar", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+                    queryStatsColumns.Add(ColumnFilter.B("EvdeFen", "GoogleCalendar", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFilter.B("EvdeFen", "GoogleCalendar", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFilter.B("EvdeFen", "GoogleCalendar", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFilter.B("EvdeFen", "GoogleCalendar", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
