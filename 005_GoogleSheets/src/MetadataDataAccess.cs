@@ -1767,6 +1767,7 @@ namespace GoogleSheets
                     int ordinal = 0;
                     // Id is created with a different flag from the other columns.
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+                    queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
