@@ -2201,6 +2201,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				queryStatsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
 				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
 				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
