@@ -1662,6 +1662,7 @@ namespace RssDataProvider {
                SYS_QUERYSTATS = new ItemList<ColumnInfo>();
                int ordinal = 0;
                SYS_QUERYSTATS.Add(MetaTools.CreateColumn("EvdeFen", "RSS", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+               SYS_QUERYSTATS.Add(MetaTools.CreateColumn("EvdeFen", "RSS", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                SYS_QUERYSTATS.Add(MetaTools.CreateColumn("EvdeFen", "RSS", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                SYS_QUERYSTATS.Add(MetaTools.CreateColumn("EvdeFen", "RSS", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
                SYS_QUERYSTATS.Add(MetaTools.CreateColumn("EvdeFen", "RSS", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
