@@ -1916,7 +1916,7 @@ if(ProviderUndocumentedPropertyList.Contains(key))
             }
             else if(key.StartsWith("_persist_"))
             {
-              UndocumentedProperties[key] = Convert.ToString(value);
+              value = UndocumentedProperties.ContainsKey(key) ? UndocumentedProperties[key] : null;
               return true;
             }
             // A false return makes the indexer getter throw instead of returning null.
