@@ -1833,7 +1833,7 @@ namespace System.Data.CData.GoogleCalendar {
 			return true;
 		}
 		else if (key.StartsWith("_persist_")) {
-			UndocumentedProperties[key] = Convert.ToString(value);
+			value = UndocumentedProperties.ContainsKey(key) ? UndocumentedProperties[key] : null;
 			return true;
 		}
 		else {
