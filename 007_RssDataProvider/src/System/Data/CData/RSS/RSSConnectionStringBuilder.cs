@@ -922,11 +922,10 @@ namespace System.Data.CData.RSS {
 				}
 				return true;
 			}
-			// This check runs only after every known name has failed to match. The key is recorded
-			// with the value of the out parameter at that point, which has already been set to
-			// null.
+			// This check runs only after every known name has failed to match. A stored value is
+			// returned; reading records nothing.
 			if (key.StartsWith("_persist_")) { 
-	                UndocumentedProperties[key] = Convert.ToString(value); 
+	                value = UndocumentedProperties.ContainsKey(key) ? UndocumentedProperties[key] : null; 
 	                return true; 
 	            }
 			return false;
