@@ -100,7 +100,7 @@ namespace GoogleCalendarProvider {
 		public string GetScript(string a) {
 			string res = null;
 			if(string.IsNullOrEmpty(a)) return res;
-			var key = a.ToUpper();
+			var key = a.ToUpperInvariant();
 			if(current.ContainsKey(key)) res = current.D(key);
 			return res;
 		}
