@@ -234,7 +234,7 @@ namespace ODataProvider
 		{ 
 			try {
 				cancelflag[0] = CertificateFilter.displayimage(rsbevent, data, cancelflag[0]);
-			} catch (System.Exception) { }
+			} catch (System.Exception) { cancelflag[0] = false; }
 		}
 
 		public void WriteTail(String asyncid) { }
