@@ -119,7 +119,7 @@ namespace ODataProvider
 		{
 			try {
 				cancelflag[0] = CertificateFilter.displayimage(rsbevent, imagedata, cancelflag[0]);
-			} catch (System.Exception) { }
+			} catch (System.Exception) { cancelflag[0] = false; }
 
 		}
 		public void WriteTail(String asyncid) { }
