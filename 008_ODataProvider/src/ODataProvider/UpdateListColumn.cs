@@ -126,7 +126,7 @@ namespace ODataProvider
 			}
 			catch (Exception)
 			{
-
+				accepted[0] = false;
 			}
 		}
 		public void WriteBulkLabel(string text)
