@@ -1707,6 +1707,7 @@ namespace ODataProvider {
 					queryStatsColumns = new ValueList<ColumnInfo>();
 					int num = 0;
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "Id", "255", num++, "string", true, true, null));
+					queryStatsColumns.Add(CreateColumn("sys_querystats", "ConnectionId", "255", num++, "string", false, true, null));
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "Sql", "255", num++, "string", false, true, null));
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "StartTime", "255", num++, "timestamp", false, true, null));
 					queryStatsColumns.Add(CreateColumn("sys_querystats", "IsRunning", "3", num++, "boolean", false, false, null));
