@@ -960,9 +960,6 @@ namespace SharePointProvider
       return result;
     }
 
-    /// <summary>
-    /// Unlike ReadQueryStats, this layout has no CONNECTION_ID column.
-    /// </summary>
     private ColumnFilter GetQueryStatsSchema(string catalog, string schema, string table)
     {
 
@@ -973,6 +970,7 @@ namespace SharePointProvider
           queryStatsColumns = new ItemList<EvdeFen.Sql.ColumnInfo>();
           int ordinal = 0;
           queryStatsColumns.Add(ColumnBuilder.E(catalog, schema, table, "ID", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+          queryStatsColumns.Add(ColumnBuilder.E(catalog, schema, table, "CONNECTION_ID", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
           queryStatsColumns.Add(ColumnBuilder.E(catalog, schema, table, "SQL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
           queryStatsColumns.Add(ColumnBuilder.E(catalog, schema, table, "START_TIME", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
           queryStatsColumns.Add(ColumnBuilder.E(catalog, schema, table, "IS_RUNNING", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
