@@ -1546,7 +1546,7 @@ namespace ODataProvider {
       // case because the name is upper-cased before the lookup.
       string script = null;
       if (!string.IsNullOrEmpty(name)) {
-        string key = name.ToUpper();
+        string key = name.ToUpperInvariant();
         if (scripts.ContainsKey((object)key)) {
           script = scripts.e(key);
         }
