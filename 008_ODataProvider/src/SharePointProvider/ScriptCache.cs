@@ -147,7 +147,7 @@ namespace SharePointProvider
             else
             {
                 // Stored keys are upper-case, so the lookup key must be upper-cased as well.
-                key = name.ToUpper();
+                key = name.ToUpperInvariant();
                 bool missing = !this.scripts.ContainsKey(key);
                 if (!missing)
                 {
