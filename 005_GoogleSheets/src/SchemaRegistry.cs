@@ -83,15 +83,14 @@ namespace GoogleSheets {
         /// <summary>
         /// Returns the script text for a name in any case, or null for a null or empty name or one
         /// not registered. For example "sheets.rsd" and "Sheets.RSD" both resolve to the key
-        /// SHEETS.RSD. ToUpper uses the current culture, so names with letters whose upper-case
-        /// form varies by culture may not match.
+        /// SHEETS.RSD, in every culture.
         /// </summary>
         public string GetSchema(string name) {
             string result = null;
             // Guards against ToUpper on null; an empty name is treated as not found rather than
             // looked up.
             if (!string.IsNullOrEmpty(name)) {
-                string key = name.ToUpper();
+                string key = name.ToUpperInvariant();
                 if (schemas.ContainsKey(key)) {
                     result = schemas.m(key);
                 }
