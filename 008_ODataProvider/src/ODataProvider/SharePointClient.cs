@@ -878,7 +878,7 @@ namespace ODataProvider
 					{
 						entry.O(lines.yz());
 
-						if (entry.s("_dlc_DocId"))
+						if (entry.s("_dlc_DocId:"))
 						{
 							// Drops the leading 14 characters of the meta info line before the
 							// value, which becomes the document ID.
@@ -1425,9 +1425,8 @@ namespace ODataProvider
 					return this.libraryPath.l();
 				}
 
-				// Setting LibraryName writes the resolved path directly and bypasses name
-				// resolution; libraryName itself is unchanged.
-				this.libraryPath.O(parameter.b());
+				// Setting LibraryName stores the name, and its path is resolved on first use.
+				SetLibraryName(parameter.b());
 			}
 			else if (parameter.r("ViewId"))
 			{
