@@ -122,6 +122,7 @@ namespace SharePoint.Tests
             else if (method == "GetListCollection") result = ListCollection();
             else if (method == "GetList") result = List(Between(body, "<listName>", "</listName>"), out status);
             else if (method == "GetListItems") result = ListItems(Between(body, "<listName>", "</listName>"), Between(body, "<query>", "</query>"), Between(body, "<rowLimit>", "</rowLimit>"), Between(body, "ListItemCollectionPositionNext=\"", "\""), out status);
+            else if (method == "AddAttachment") result = AddAttachment(Between(body, "<listName>", "</listName>"), Between(body, "<listItemID>", "</listItemID>"), Between(body, "<fileName>", "</fileName>"));
             else if (method == "GetAttachmentCollection") result = AttachmentCollection(Between(body, "<listName>", "</listName>"), Between(body, "<listItemID>", "</listItemID>"), out status);
             else if (method == "UpdateListItems") result = UpdateListItems(Between(body, "<listName>", "</listName>"), Between(body, "<updates>", "</updates>"), out status);
             else { status = 500; result = Fault("Unknown method " + method); }
@@ -415,6 +416,14 @@ namespace SharePoint.Tests
         }
 
         /// <summary>The URLs of the item's attachments.</summary>
+        private string AddAttachment(string listName, string itemId, string fileName)
+        {
+            string key = listName + "/" + itemId;
+            if (!Attachments.ContainsKey(key)) Attachments[key] = new List<string>();
+            Attachments[key].Add(fileName);
+            return Esc("Lists/" + listName + "/Attachments/" + itemId + "/" + fileName);
+        }
+
         private string AttachmentCollection(string listName, string itemId, out int status)
         {
             status = 200;
