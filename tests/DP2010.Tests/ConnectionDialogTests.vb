@@ -5,7 +5,7 @@ Imports Xunit
 Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 
 ''' <summary>
-''' The connection list's dialogs as Connections.6.vb to .8.vb use them: DataConnection in, shown,
+''' The connection list's dialogs as Connections' Edit* methods use them: DataConnection in, shown,
 ''' OK clicked, DataConnection out. Message boxes are off, so a refused OK leaves the dialog open
 ''' (DialogTests.ClickOK then closes it with Cancel).
 ''' </summary>
