@@ -2,8 +2,8 @@ Imports Microsoft.Office.Core
 
 ''' <summary>
 ''' The add-in's framework object. DataPoint creates it at Startup and hands it every host event.
-''' It holds the vendor library (PPLIB); DataPointFramework.2.vb adds the data server of the
-''' session and the running slide show, and each handler's work on them.
+''' It holds the vendor library (PPLIB); DataPointFramework.DataServerAndSlideShow.vb adds the
+''' data server of the session and the running slide show, and each handler's work on them.
 ''' </summary>
 Public Module modDataPointFramework
     Public DPFW As DataPointFramework

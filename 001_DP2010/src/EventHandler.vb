@@ -3,7 +3,7 @@ Imports DP2010.DataPointFramework.Utils
 
 ''' <summary>
 ''' What the ribbon's buttons do. Each button opens the dialog or runs the action it names;
-''' EventHandler.2.vb holds that work, and a button whose work is not in the build says so.
+''' EventHandler.Dialogs.vb holds that work, and a button whose work is not in the build says so.
 ''' </summary>
 Partial Friend Module EventHandler
 
