@@ -725,7 +725,7 @@ Public Class Presentation
                 ' that comes before any such root is left out.
                 For Each ConnectionString As DataServer.DataConnection In Connections
                     'Check for datapoint connections
-                    If ConnectionString.Level = 0 Then
+                    If ConnectionString.Level = enumConnectionLevel.Connection Then
                         ' These Level 0 types are listed on their own under their plain name, and
                         ' they never become the root for later queries.
                         If ConnectionString.Type = enumConnectionTypes.TextFile Or ConnectionString.Type = enumConnectionTypes.RSSFeed Or ConnectionString.Type = enumConnectionTypes.Twitter Or ConnectionString.Type = enumConnectionTypes.DynamicLikes Or ConnectionString.Type = enumConnectionTypes.DynamicNews Or ConnectionString.Type = enumConnectionTypes.DynamicNewsV2 Or ConnectionString.Type = enumConnectionTypes.DynamicWeather Or ConnectionString.Type = enumConnectionTypes.GoogleCalendar Or ConnectionString.Type = enumConnectionTypes.MicrosoftOutlook Then
