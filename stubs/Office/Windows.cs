@@ -219,8 +219,8 @@ namespace Microsoft.Office.Interop.PowerPoint
     /// <summary>The stand-in's file format: the presentation's slides, shapes, text, tables, chart data and tags as XML.</summary>
     internal static class PresentationFile
     {
-        private static string F(float v) { return v.ToString(CultureInfo.InvariantCulture); }
-        private static float P(XElement e, string name) { return float.Parse((string)e.Attribute(name) ?? "0", CultureInfo.InvariantCulture); }
+        private static string FormatNumber(float v) { return v.ToString(CultureInfo.InvariantCulture); }
+        private static float ParseNumber(XElement e, string name) { return float.Parse((string)e.Attribute(name) ?? "0", CultureInfo.InvariantCulture); }
 
         private static XElement TagsOf(Tags tags)
         {
@@ -252,8 +252,8 @@ namespace Microsoft.Office.Interop.PowerPoint
         {
             var e = new XElement("Shape",
                 new XAttribute("Name", s.Name), new XAttribute("Type", (int)s.Type),
-                new XAttribute("Left", F(s.Left)), new XAttribute("Top", F(s.Top)),
-                new XAttribute("Width", F(s.Width)), new XAttribute("Height", F(s.Height)),
+                new XAttribute("Left", FormatNumber(s.Left)), new XAttribute("Top", FormatNumber(s.Top)),
+                new XAttribute("Width", FormatNumber(s.Width)), new XAttribute("Height", FormatNumber(s.Height)),
                 new XAttribute("Visible", (int)s.Visible), new XAttribute("Source", s.LinkFormat.SourceFullName),
                 new XElement("Text", s.TextFrame.TextRange.Text), TagsOf(s.Tags));
             if (s.Table != null)
@@ -270,7 +270,7 @@ namespace Microsoft.Office.Interop.PowerPoint
         {
             foreach (XElement e in parent.Elements("Shape"))
             {
-                Shape s = shapes.New((MsoShapeType)(int)e.Attribute("Type"), P(e, "Left"), P(e, "Top"), P(e, "Width"), P(e, "Height"));
+                Shape s = shapes.New((MsoShapeType)(int)e.Attribute("Type"), ParseNumber(e, "Left"), ParseNumber(e, "Top"), ParseNumber(e, "Width"), ParseNumber(e, "Height"));
                 s.Name = (string)e.Attribute("Name");
                 s.Visible = (MsoTriState)(int)e.Attribute("Visible");
                 s.LinkFormat.SourceFullName = (string)e.Attribute("Source");
@@ -306,13 +306,13 @@ namespace Microsoft.Office.Interop.PowerPoint
         internal static void Write(Presentation pres, string fileName)
         {
             var doc = new XDocument(new XElement("Presentation",
-                new XAttribute("SlideWidth", F(pres.PageSetup.SlideWidth)), new XAttribute("SlideHeight", F(pres.PageSetup.SlideHeight)),
+                new XAttribute("SlideWidth", FormatNumber(pres.PageSetup.SlideWidth)), new XAttribute("SlideHeight", FormatNumber(pres.PageSetup.SlideHeight)),
                 TagsOf(pres.Tags),
                 new XElement("Master", pres.SlideMaster.Shapes.Items.Select(ShapeOf)),
                 pres.Slides.Items.Select(sl => new XElement("Slide",
                     new XAttribute("Name", sl.Name), new XAttribute("Hidden", (int)sl.SlideShowTransition.Hidden),
                     new XAttribute("AdvanceOnTime", (int)sl.SlideShowTransition.AdvanceOnTime),
-                    new XAttribute("AdvanceTime", F(sl.SlideShowTransition.AdvanceTime)),
+                    new XAttribute("AdvanceTime", FormatNumber(sl.SlideShowTransition.AdvanceTime)),
                     TagsOf(sl.Tags), sl.Shapes.Items.Select(ShapeOf)))));
             doc.Save(fileName);
         }
@@ -322,8 +322,8 @@ namespace Microsoft.Office.Interop.PowerPoint
             XElement root;
             try { root = XDocument.Load(fileName).Root; }
             catch (Exception ex) { throw new COMException("The file " + fileName + " is not a presentation this host can read: " + ex.Message); }
-            pres.PageSetup.SlideWidth = P(root, "SlideWidth");
-            pres.PageSetup.SlideHeight = P(root, "SlideHeight");
+            pres.PageSetup.SlideWidth = ParseNumber(root, "SlideWidth");
+            pres.PageSetup.SlideHeight = ParseNumber(root, "SlideHeight");
             ReadTags(root, pres.Tags);
             ReadShapes(root.Element("Master"), pres, pres.SlideMaster.Shapes);
             foreach (XElement e in root.Elements("Slide"))
@@ -332,7 +332,7 @@ namespace Microsoft.Office.Interop.PowerPoint
                 pres.Slides.Items.Add(sl);
                 sl.SlideShowTransition.Hidden = (MsoTriState)(int)e.Attribute("Hidden");
                 sl.SlideShowTransition.AdvanceOnTime = (MsoTriState)(int)e.Attribute("AdvanceOnTime");
-                sl.SlideShowTransition.AdvanceTime = P(e, "AdvanceTime");
+                sl.SlideShowTransition.AdvanceTime = ParseNumber(e, "AdvanceTime");
                 ReadTags(e, sl.Tags);
                 ReadShapes(e, pres, sl.Shapes);
             }
