@@ -21,18 +21,18 @@ using System.Management;
 
 namespace FacebookConnector {
   #pragma warning restore 109 
-  internal class SessionWrapper : SessionBase, System.IDisposable {
-    public SessionWrapper() : this((ISessionListener) null) {}
+  internal class JsonDocumentWrapper : IJsonDocumentOwner, System.IDisposable {
+    public JsonDocumentWrapper() : this((IJsonDocumentListener) null) {}
         
-    private SessionCore session = null;
-    private ISessionListener listener = null;
+    private JsonDocumentCore session = null;
+    private IJsonDocumentListener listener = null;
 
-    public SessionWrapper(ISessionListener listener) {
+    public JsonDocumentWrapper(IJsonDocumentListener listener) {
       this.listener = listener;
       try {
         // The wrapper passes itself in both constructor roles, so the core's events come back
         // through the On* methods below.
-        this.session = new SessionCore(this, this);
+        this.session = new JsonDocumentCore(this, this);
         this.session.Gz("");
         this.session.GY("");
         this.session.GH(0);
@@ -180,16 +180,16 @@ namespace FacebookConnector {
 
 
   #pragma warning restore 109 
-  internal class ChannelWrapper : ChannelBase, System.IDisposable {
-    public ChannelWrapper() : this((IChannelListener) null) {}
+  internal class XmlDocumentWrapper : IXmlDocumentOwner, System.IDisposable {
+    public XmlDocumentWrapper() : this((IXmlDocumentListener) null) {}
         
-    private ChannelCore channel = null;
-    private IChannelListener listener = null;
+    private XmlDocumentCore channel = null;
+    private IXmlDocumentListener listener = null;
 
-    public ChannelWrapper(IChannelListener listener) {
+    public XmlDocumentWrapper(IXmlDocumentListener listener) {
       this.listener = listener;
       try {
-        channel = new ChannelCore(this, this);
+        channel = new XmlDocumentCore(this, this);
         channel.f(true);
         channel.L(true);
         channel.p(true);

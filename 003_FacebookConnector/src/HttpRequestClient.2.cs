@@ -1153,8 +1153,8 @@ namespace FacebookConnector {
 
 				flag = !requestType.ToLower().Equals("xml");
 				if (!flag) {
-					ChannelWrapper actualXml = new ChannelWrapper();
-					ChannelWrapper expectedXml = new ChannelWrapper();
+					XmlDocumentWrapper actualXml = new XmlDocumentWrapper();
+					XmlDocumentWrapper expectedXml = new XmlDocumentWrapper();
 					actualXml.Resolve("ResolveXPathOnSet=false");
 					expectedXml.Resolve("ResolveXPathOnSet=false");
 					actualXml.Execute(postData);
@@ -1165,8 +1165,8 @@ namespace FacebookConnector {
 				} else {
 					flag = !requestType.ToLower().Equals("json");
 					if (!flag) {
-						SessionWrapper actualJson = new SessionWrapper();
-						SessionWrapper expectedJson = new SessionWrapper();
+						JsonDocumentWrapper actualJson = new JsonDocumentWrapper();
+						JsonDocumentWrapper expectedJson = new JsonDocumentWrapper();
 						actualJson.SetText(postData);
 						expectedJson.SetText(expectedRequest);
 						actualJson.SetValue("/");
@@ -1204,7 +1204,7 @@ namespace FacebookConnector {
 			}
 		}
 
-		private void CompareXml(ChannelWrapper actual, ChannelWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
+		private void CompareXml(XmlDocumentWrapper actual, XmlDocumentWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
 			Boolean flag = (caseSensitive || expected.GetCursorName().ToLower().Equals(actual.GetCursorName().ToLower())) && (!caseSensitive || expected.GetCursorName().Equals(actual.GetCursorName()));
 			if (!flag) {
 				throw new HttpClientException("Element names do not match. Expected " + expected.GetCursorName() + " but found " + actual.GetCursorName());
@@ -1271,7 +1271,7 @@ namespace FacebookConnector {
 			}
 		}
 
-		private void CompareJson(SessionWrapper actual, SessionWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
+		private void CompareJson(JsonDocumentWrapper actual, JsonDocumentWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
 			Boolean flag = (caseSensitive || expected.GetValue().ToLower().Equals(actual.GetValue().ToLower())) && (!caseSensitive || expected.GetValue().Equals(actual.GetValue()));
 			if (!flag) {
 				throw new HttpClientException("Element names do not match. Expected " + expected.GetValue() + " but found " + actual.GetValue());

@@ -193,8 +193,8 @@ namespace FacebookConnector
 				if (StringHelper.Df(this.filePath)) {
 					throw new HttpClientException("Component failed to submit postdata when postdata was expected.");
 				} else if (validationType.ToLower().Equals("xml")) {
-					ChannelWrapper actualDoc = new ChannelWrapper();
-					ChannelWrapper expectedDoc = new ChannelWrapper();
+					XmlDocumentWrapper actualDoc = new XmlDocumentWrapper();
+					XmlDocumentWrapper expectedDoc = new XmlDocumentWrapper();
 
 					actualDoc.Resolve("ResolveXPathOnSet=false");
 					expectedDoc.Resolve("ResolveXPathOnSet=false");
@@ -206,8 +206,8 @@ namespace FacebookConnector
 					expectedDoc.SetSql("/[1]");
 					this.CompareXml(actualDoc, expectedDoc, caseSensitive);
 				}else if (validationType.ToLower().Equals("json") ) {
-					SessionWrapper actualJson = new SessionWrapper();
-					SessionWrapper expectedJson = new SessionWrapper();
+					JsonDocumentWrapper actualJson = new JsonDocumentWrapper();
+					JsonDocumentWrapper expectedJson = new JsonDocumentWrapper();
 					actualJson.SetText(filePath);
 					expectedJson.SetText(requests);
 					actualJson.SetValue("/");
@@ -254,7 +254,7 @@ namespace FacebookConnector
 		/// prefixes, counts, attributes (matched by position) and values must agree. Attribute and
 		/// element values are always compared case-sensitively, whatever caseSensitive says.
 		/// </summary>
-		private void CompareXml(ChannelWrapper cmp, ChannelWrapper exp, bool caseSensitive) {
+		private void CompareXml(XmlDocumentWrapper cmp, XmlDocumentWrapper exp, bool caseSensitive) {
 			//Check the name of the xml element here
 			if (!((caseSensitive || exp.GetCursorName().ToLower().Equals(cmp.GetCursorName().ToLower())) && (!caseSensitive || exp.GetCursorName().Equals(cmp.GetCursorName())))) {
 				throw new HttpClientException("Element names do not match. Expected " + exp.GetCursorName() + " but found " + cmp.GetCursorName());
@@ -316,7 +316,7 @@ namespace FacebookConnector
 		/// Same structural walk as CompareXml for JSON. Element text is always compared
 		/// case-sensitively.
 		/// </summary>
-		private void CompareJson(SessionWrapper cmp, SessionWrapper exp, bool caseSensitive) {
+		private void CompareJson(JsonDocumentWrapper cmp, JsonDocumentWrapper exp, bool caseSensitive) {
 			//Check the name of the json element here
 			if (!((caseSensitive || exp.GetValue().ToLower().Equals(cmp.GetValue().ToLower())) && (!caseSensitive || exp.GetValue().Equals(cmp.GetValue())))) {
 				throw new HttpClientException("Element names do not match. Expected " + exp.GetValue() + " but found " + cmp.GetValue());

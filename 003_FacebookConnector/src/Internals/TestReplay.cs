@@ -53,17 +53,17 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The owners the document cores report to (SessionWrapper, ChannelWrapper); no caller here listens to their events.</summary>
-	internal interface SessionBase
+	/// <summary>The owners the document cores report to (JsonDocumentWrapper, XmlDocumentWrapper); no caller here listens to their events.</summary>
+	internal interface IJsonDocumentOwner
 	{
 	}
 
-	internal interface ChannelBase
+	internal interface IXmlDocumentOwner
 	{
 	}
 
-	/// <summary>What a SessionWrapper hands its events to.</summary>
-	internal interface ISessionListener
+	/// <summary>What a JsonDocumentWrapper hands its events to.</summary>
+	internal interface IJsonDocumentListener
 	{
 		void b(byte[] data);
 		void b(int code, string message);
@@ -79,8 +79,8 @@ namespace FacebookConnector
 		void D(string name, int code, string message);
 	}
 
-	/// <summary>What a ChannelWrapper hands its events to.</summary>
-	internal interface IChannelListener
+	/// <summary>What a XmlDocumentWrapper hands its events to.</summary>
+	internal interface IXmlDocumentListener
 	{
 		void Ye(byte[] data);
 		void Yd(string text);
@@ -97,20 +97,20 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// A JSON document with a cursor (the SessionWrapper's core): M reads the text, R moves the cursor to
+	/// A JSON document with a cursor (the JsonDocumentWrapper's core): M reads the text, R moves the cursor to
 	/// a path ("/" the root, "/[2]" its second child, a name its first child of that name), i gives the
 	/// path, E the name of the element there (the root is "json", an array item takes its array's name),
 	/// W its value as written (strings without quotes; "" for an object or array), q its children.
 	/// The other setters keep settings no caller reads.
 	/// </summary>
-	internal sealed class SessionCore : IDisposable
+	internal sealed class JsonDocumentCore : IDisposable
 	{
 		private readonly Hashtable settings = new Hashtable();
 		private JsonNode root;
 		private JsonNode current;
 		private string path = "";
 
-		public SessionCore(SessionBase owner, SessionBase events)
+		public JsonDocumentCore(IJsonDocumentOwner owner, IJsonDocumentOwner events)
 		{
 		}
 
@@ -332,17 +332,17 @@ namespace FacebookConnector
 		public string h() { return element.LocalName; }
 		public string D() { return element.NamespaceURI; }
 		public string s() { return element.Prefix; }
-		public string p() { return ChannelCore.TextOf(element); }
+		public string p() { return XmlDocumentCore.TextOf(element); }
 	}
 
 	/// <summary>
-	/// An XML document with a cursor (the ChannelWrapper's core): V reads the text, Dh moves the cursor to
+	/// An XML document with a cursor (the XmlDocumentWrapper's core): V reads the text, Dh moves the cursor to
 	/// a path ("/[1]" the top element, then "/[n]" the n-th child element or a name), So gives the path;
 	/// at the cursor N is the element's local name, SS its prefix, SV its namespace URI, Sa its own text,
 	/// G its XML, Z the path of its parent; M its attributes, U its child elements, L the namespaces
 	/// declared on it. W reads or sets a setting ("Name" or "Name=value"); h forgets the document.
 	/// </summary>
-	internal sealed class ChannelCore : IDisposable
+	internal sealed class XmlDocumentCore : IDisposable
 	{
 		private readonly Hashtable settings = new Hashtable(StringComparer.OrdinalIgnoreCase);
 		private bool enabled = true;
@@ -350,7 +350,7 @@ namespace FacebookConnector
 		private XmlElement current;
 		private string path = "";
 
-		public ChannelCore(ChannelBase owner, ChannelBase events)
+		public XmlDocumentCore(IXmlDocumentOwner owner, IXmlDocumentOwner events)
 		{
 		}
 
