@@ -13,7 +13,7 @@ internal class CacheManager
 
 	private const int RETRY_INTERVAL = 5000;
 
-	public ConnectionBase2				Log;
+	public IMessageLogger				Log;
 	public ColumnList<string>			PendingTables;
 	private bool						m_transaction			= false;
 	private string						m_cacheConnectionKey	= null;

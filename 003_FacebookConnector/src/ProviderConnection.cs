@@ -7,7 +7,7 @@ using System.Text;
 namespace FacebookConnector {
 
   /// <summary>Connection to the Facebook data source: settings, metadata, query execution and caching.</summary>
-  internal class ProviderConnection : ConnectionBase2, ChangeListener {
+  internal class ProviderConnection : IMessageLogger, ChangeListener {
     internal CacheManager CacheConnection;
     internal CacheManager MetadataConnection;
     internal CacheManager DesignTimeCache;

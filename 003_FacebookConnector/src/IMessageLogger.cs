@@ -3,7 +3,7 @@ namespace FacebookConnector
     /// <summary>
     /// LogMessage takes the text and an int.
     /// </summary>
-    internal interface ConnectionBase2
+    internal interface IMessageLogger
     {
         void LogMessage(string str, int i);
     }
