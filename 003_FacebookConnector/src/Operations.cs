@@ -202,7 +202,7 @@ OperationTypes.k("MELMETRO.FACEBOOKADOOPS.SELECTOPERATION",typeof(FacebookOperat
 );
 OperationTypes.k("MELMETRO.FACEBOOKADOOPS.RETRIEVEINSIGHTS",typeof(FacebookInsights)
 );
-OperationTypes.k("MELMETRO.FACEBOOKADOOPS.INSERTOPERATION",typeof(FacebookOperation2)
+OperationTypes.k("MELMETRO.FACEBOOKADOOPS.INSERTOPERATION",typeof(InsertEntityOperation)
 );
 OperationTypes.k("MELMETRO.FACEBOOKADOOPS.CREATEAPPINSIGHTSCHEMA",typeof(InsightSchemaGenerator)
 );

@@ -2,7 +2,7 @@ using System;
 
 namespace FacebookConnector
 {
-    internal class FacebookOperation2 : ReportRequestBase, IRequestHandler, IResponseSink
+    internal class InsertEntityOperation : ReportRequestBase, IRequestHandler, IResponseSink
     {
         public string GetDescription()
         {
