@@ -169,13 +169,13 @@ namespace FacebookConnector {
 
   public static IDataAccess CreateDataAccess(IDataConnection b, DataAccessOptions c) {
     		  if ( DataAccessOptions.EnhancedQuery == c ){
-              var metadata = new MetadataConnection(b, null); var inner = new vm(b,metadata); var oauth = new OAuthConnection(b,inner); var enhanced = new EnhancedSqlMarker(b,oauth); 
-              return new Bk(b,enhanced);                    
+              var metadata = new MetadataConnection(b, null); var inner = new ParameterBindingAccess(b,metadata); var oauth = new OAuthConnection(b,inner); var enhanced = new EnhancedSqlMarker(b,oauth); 
+              return new OutermostDataAccess(b,enhanced);                    
           } else {
                 var metadata = new MetadataConnection(b, null); 
-                var inner = new vm(b,metadata); 
+                var inner = new ParameterBindingAccess(b,metadata); 
                 var oauth = new OAuthConnection(b,inner); 
-                return new Bk(b,oauth);
+                return new OutermostDataAccess(b,oauth);
           }	 
   }
 

@@ -9,9 +9,9 @@ namespace FacebookConnector
 {
 	/// <summary>The layers of the data access chain above OAuthConnection and MetadataConnection (ConnectorConfiguration.CreateDataAccess): each passes requests to the layer below.</summary>
 	/// <summary>Binds the command's parameters into the statement (by name; calls and EXEC by position) before the layer below reads it.</summary>
-	internal class vm : ProxyIDataAccess
+	internal class ParameterBindingAccess : ProxyIDataAccess
 	{
-		public vm(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+		public ParameterBindingAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior)
 		{
@@ -54,9 +54,9 @@ namespace FacebookConnector
 		public EnhancedSqlMarker(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 	}
 
-	internal class Bk : ProxyIDataAccess
+	internal class OutermostDataAccess : ProxyIDataAccess
 	{
-		public Bk(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+		public OutermostDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 	}
 
 	/// <summary>
