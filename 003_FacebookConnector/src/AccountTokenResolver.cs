@@ -3,7 +3,7 @@ using EvdeFen.Sql;
 
 namespace FacebookConnector
 {
-    internal class AccountTokenResolver : oH
+    internal class AccountTokenResolver : IClearableCache
     {
         private long cacheExpiry = 0;
         private CountingMap<string, string> tokensByUserName = new CountingMap<string, string>();

@@ -65,7 +65,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>An object kept in a connection's session cache that holds cached data of its own (ClearCaches drops it).</summary>
-	internal interface oH
+	internal interface IClearableCache
 	{
 		void ClearCaches();
 	}
