@@ -469,7 +469,7 @@ namespace FacebookConnector
                 rows = response.eX();
 
             }
-            catch ( of ) {
+            catch ( ResponseKeyNotFoundException ) {
 
                 if ( this.Connection.tp("ThrowsKeyNotFound", false)) {
                     throw;
@@ -660,7 +660,7 @@ namespace FacebookConnector
 
                 rows = response.eX();
             }
-            catch ( of ) {
+            catch ( ResponseKeyNotFoundException ) {
 
                 if ( Connection.tp("ThrowsKeyNotFound", false)) {
                     throw;

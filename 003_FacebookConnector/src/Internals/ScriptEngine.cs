@@ -50,9 +50,9 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A missing key in a response; the result is then empty unless ThrowsKeyNotFound is set.</summary>
-	internal class of : ConnectorException
+	internal class ResponseKeyNotFoundException : ConnectorException
 	{
-		public of(string message) : base("404", message)
+		public ResponseKeyNotFoundException(string message) : base("404", message)
 		{
 		}
 	}
