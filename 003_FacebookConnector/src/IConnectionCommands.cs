@@ -7,14 +7,14 @@ namespace FacebookConnector
     /// </summary>
     internal interface IConnectionCommands
     {
-        void Connect(string str, int i, int i2, SigningKey key, tOg session, tmw options, string str2, int i3, string str3);
-        void SetHandler(tBN handler);
+        void Connect(string str, int i, int i2, SigningKey key, ICommandSession session, IConnectOptions options, string str2, int i3, string str3);
+        void SetHandler(IConnectionCommandsHandler handler);
         void Send(string str);
         /// <summary>
         /// CreateSession accepts either bytes or a string as its second argument.
         /// </summary>
-        tOg CreateSession(string str, byte[] bArr);
-        tOg CreateSession(string str, string str2);
+        ICommandSession CreateSession(string str, byte[] bArr);
+        ICommandSession CreateSession(string str, string str2);
         void SetOption(string str, string str2);
         SigningKey[] GetKeys(string str);
         /// <summary>
@@ -28,18 +28,18 @@ namespace FacebookConnector
         string Execute(string str, string str2);
         bool HasKey(string str);
         string GetOption(string str);
-        tQe Open(string str, string str2);
+        IRowSetHandle Open(string str, string str2);
         string Execute(string str, byte[] bArr);
         /// <summary>
         /// OpenTable takes bytes, while Open takes two strings.
         /// </summary>
-        tQO OpenTable(string str, byte[] bArr);
+        IRowTableHandle OpenTable(string str, byte[] bArr);
         /// <summary>
         /// Bind takes either three strings or a byte array with two strings.
         /// </summary>
         void Bind(string str, string str2, string str3, int i);
         void Bind(byte[] bArr, string str, string str2, int i);
-        void Reconnect(string str, int i, int i2, SigningKey key, tOg session, tmw options, string str2, int i3, string str3);
+        void Reconnect(string str, int i, int i2, SigningKey key, ICommandSession session, IConnectOptions options, string str2, int i3, string str3);
         void SendData(int i, byte[] bArr, string str);
         void Disconnect();
         void SetHandle(IntPtr handle);

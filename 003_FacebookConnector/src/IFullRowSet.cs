@@ -3,13 +3,13 @@ namespace FacebookConnector
     /// <summary>
     /// Lists IRowSet's bases again. C# allows this, and it has no further effect.
     /// </summary>
-    internal interface IFullRowSet : IRowSet, tQe, IBytesProvider, IRowProvider
+    internal interface IFullRowSet : IRowSet, IRowSetHandle, IBytesProvider, IRowProvider
     {
-        tQm GetFirst();
-        tQm GetLast();
-        tQm GetPrevious();
-        tQm GetNext();
-        tQm GetHeader();
-        tQm GetFooter();
+        IRowData GetFirst();
+        IRowData GetLast();
+        IRowData GetPrevious();
+        IRowData GetNext();
+        IRowData GetHeader();
+        IRowData GetFooter();
     }
 }

@@ -1,10 +1,10 @@
 namespace FacebookConnector
 {
     /// <summary>
-    /// GetRow returns a tQm.
+    /// GetRow returns an IRowData.
     /// </summary>
     internal interface IRowProvider
     {
-        tQm GetRow();
+        IRowData GetRow();
     }
 }

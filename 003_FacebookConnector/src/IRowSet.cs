@@ -3,8 +3,8 @@ namespace FacebookConnector
     /// <summary>
     /// Combines three base interfaces and adds GetRows.
     /// </summary>
-    internal interface IRowSet : tQe, IBytesProvider, IRowProvider
+    internal interface IRowSet : IRowSetHandle, IBytesProvider, IRowProvider
     {
-        tQm GetRows();
+        IRowData GetRows();
     }
 }

@@ -1,10 +1,10 @@
 namespace FacebookConnector
 {
     /// <summary>
-    /// Combines ITableSource with tQe and IBytesProvider.
+    /// Combines ITableSource with IRowSetHandle and IBytesProvider.
     /// </summary>
-    internal interface IRowSetSource : ITableSource, tQe, IBytesProvider
+    internal interface IRowSetSource : ITableSource, IRowSetHandle, IBytesProvider
     {
-        tQm GetRows();
+        IRowData GetRows();
     }
 }

@@ -3,8 +3,8 @@ namespace FacebookConnector
     /// <summary>
     /// Combines three base interfaces and adds GetTable.
     /// </summary>
-    internal interface IRowTable : tQO, IBytesProvider, IRowProvider
+    internal interface IRowTable : IRowTableHandle, IBytesProvider, IRowProvider
     {
-        tQm GetTable();
+        IRowData GetTable();
     }
 }

@@ -1,10 +1,10 @@
 namespace FacebookConnector
 {
     /// <summary>
-    /// Combines ITableSource with tQO and IBytesProvider.
+    /// Combines ITableSource with IRowTableHandle and IBytesProvider.
     /// </summary>
-    internal interface IRowTableSource : ITableSource, tQO, IBytesProvider
+    internal interface IRowTableSource : ITableSource, IRowTableHandle, IBytesProvider
     {
-        tQm GetTable();
+        IRowData GetTable();
     }
 }

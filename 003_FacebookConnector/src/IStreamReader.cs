@@ -24,7 +24,7 @@ namespace FacebookConnector
         void SetKey(SigningKey key);
         void SetTag(object obj);
         void SetTimeout(int i);
-        void SetHandler(tBJ handler);
+        void SetHandler(IStreamReaderHandler handler);
         void SetCompressed(bool z);
         void SetEncrypted(bool z);
         void SetFormWriter(IFormWriter writer);

@@ -1,12 +1,12 @@
 namespace FacebookConnector
 {
     /// <summary>
-    /// Schema, data and index are each returned as a tQm.
+    /// Schema, data and index are each returned as an IRowData.
     /// </summary>
     internal interface ITableProvider
     {
-        tQm GetSchema();
-        tQm GetData();
-        tQm GetIndex();
+        IRowData GetSchema();
+        IRowData GetData();
+        IRowData GetIndex();
     }
 }

@@ -8,37 +8,37 @@ namespace FacebookConnector
 	// nowhere in it. Their callers use no member of them: each is the type alone.
 
 	/// <summary>A row, as the row-set interfaces hand it (GetRow, GetRows, GetTable).</summary>
-	internal interface tQm
+	internal interface IRowData
 	{
 	}
 
 	/// <summary>A row set opened by name (IConnectionCommands.Open).</summary>
-	internal interface tQe
+	internal interface IRowSetHandle
 	{
 	}
 
 	/// <summary>A table opened from bytes (IConnectionCommands.OpenTable).</summary>
-	internal interface tQO
+	internal interface IRowTableHandle
 	{
 	}
 
 	/// <summary>A session of the connection commands (CreateSession, Connect).</summary>
-	internal interface tOg
+	internal interface ICommandSession
 	{
 	}
 
 	/// <summary>The options a connection is made with (Connect, Reconnect).</summary>
-	internal interface tmw
+	internal interface IConnectOptions
 	{
 	}
 
 	/// <summary>The handler of the connection commands (SetHandler).</summary>
-	internal interface tBN
+	internal interface IConnectionCommandsHandler
 	{
 	}
 
 	/// <summary>The handler of the stream reader (IStreamReader.SetHandler).</summary>
-	internal interface tBJ
+	internal interface IStreamReaderHandler
 	{
 	}
 
