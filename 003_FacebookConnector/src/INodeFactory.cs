@@ -6,6 +6,6 @@ namespace FacebookConnector
     internal interface INodeFactory
     {
         INodeFactory CreateChild(string str);
-        eL CreateNode(string str, int i);
+        FactoryNode CreateNode(string str, int i);
     }
 }

@@ -5,6 +5,6 @@ namespace FacebookConnector
     /// </summary>
     internal interface INodeFactoryWithChild : INodeFactory
     {
-        CP GetParent();
+        NodeFactoryParent GetParent();
     }
 }

@@ -7,6 +7,6 @@ namespace FacebookConnector
     {
         void Register(string str, string str2, string str3);
 
-        eL CreateNode(string str, int i);
+        FactoryNode CreateNode(string str, int i);
     }
 }

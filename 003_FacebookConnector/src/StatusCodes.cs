@@ -1,6 +1,6 @@
 namespace FacebookConnector
 {
-    internal sealed class StatusCodes : tmy
+    internal sealed class StatusCodes : StatusCodesBase
     {
         /// <summary>
         /// Runs once, before StatusCodes is first used, and sets the inherited v, G and f to 0, 1

@@ -43,7 +43,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>The three status codes that StatusCodes sets: v, G and f.</summary>
-	internal class tmy
+	internal class StatusCodesBase
 	{
 		protected internal static int v;
 		protected internal static int G;
@@ -70,12 +70,12 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A node a node factory makes (INodeFactory, NamespaceRegistry).</summary>
-	internal class eL
+	internal class FactoryNode
 	{
 	}
 
 	/// <summary>The parent of a child node factory (INodeFactoryWithChild).</summary>
-	internal class CP
+	internal class NodeFactoryParent
 	{
 	}
 
