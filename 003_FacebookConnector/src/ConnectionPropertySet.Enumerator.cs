@@ -20,8 +20,7 @@ namespace FacebookConnector
 		public bool MoveNext()
 		{
 			bool result;
-			bool flag = !FindNext();
-			if (!flag)
+			if (FindNext())
 			{
 				position = nextPosition;
 				result = true;
@@ -40,98 +39,72 @@ namespace FacebookConnector
 
 		public string Field1()
 		{
-			string result;
-			result = values[position + 1];
-			return result;
+			return values[position + 1];
 		}
 
 		public string Field2()
 		{
-			string result;
-			result = values[position + 2];
-			return result;
+			return values[position + 2];
 		}
 
 		public string Field3()
 		{
-			string result;
-			result = values[position + 3];
-			return result;
+			return values[position + 3];
 		}
 
 		public string Field4()
 		{
-			string result;
-			result = values[position + 4];
-			return result;
+			return values[position + 4];
 		}
 
 		public string Field5()
 		{
-			string result;
-			result = values[position + 5];
-			return result;
+			return values[position + 5];
 		}
 
 		public string Field6()
 		{
-			string result;
-			result = values[position + 6];
-			return result;
+			return values[position + 6];
 		}
 
 		public string Field7()
 		{
-			string result;
-			result = values[position + 7];
-			return result;
+			return values[position + 7];
 		}
 
 		public string Field8()
 		{
-			string result;
-			result = values[position + 8];
-			return result;
+			return values[position + 8];
 		}
 
 		public string Field9()
 		{
-			string result;
-			result = values[position + 9];
-			return result;
+			return values[position + 9];
 		}
 
 		public string Field10()
 		{
-			string result;
-			result = values[position + 10];
-			return result;
+			return values[position + 10];
 		}
 
 		public string Field11()
 		{
-			string result;
-			result = values[position + 11];
-			return result;
+			return values[position + 11];
 		}
 
 		private bool FindNext()
 		{
 			bool result = false;
-			bool flag = values == null;
-			if (!flag)
+			if (values != null)
 			{
 				for (int num = 12; ; num += 12)
 				{
 					int num2 = position + num;
-					bool flag2 = num2 >= values.Length;
-					if (flag2)
+					if (num2 >= values.Length)
 					{
 						break;
 					}
-					bool flag3 = includeAll;
-					bool flag4 = flag3 || "true".Equals(values[num2 + 8]);
-					if (flag4)
+					if (includeAll || "true".Equals(values[num2 + 8]))
 					{
 						nextPosition = num2;
 						result = true;
