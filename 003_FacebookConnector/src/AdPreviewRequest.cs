@@ -19,7 +19,7 @@ namespace FacebookConnector
 			RequestParams.hQ("ExtraUrlParameters", extraParameters);
 			try
 			{
-				RunRequest((IRequestHandler)new RelationSearch(), RequestParams, (IResponseSink)this);
+				RunRequest(new RelationSearch(), RequestParams, this);
 			}
 			catch (ConnectorException ex)
 			{

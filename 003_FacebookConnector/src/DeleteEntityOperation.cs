@@ -42,7 +42,7 @@ namespace FacebookConnector
         LoadColumns();
         this.RequestParams.hQ("ID", Context.wn("Id"));
         try {
-            this.RunRequest(ActiveRequest, this.RequestParams, (IResponseSink)this);
+            this.RunRequest(ActiveRequest, this.RequestParams, this);
         } catch (ConnectorException ex) {
             throw new ConnectorException((global::System.Exception)ex);
         }

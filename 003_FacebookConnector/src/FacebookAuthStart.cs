@@ -46,7 +46,7 @@ namespace FacebookConnector
             RequestParams.hQ("state", mirorelModel.wn("State"));
             try
             {
-                ((CommandRunner)(object)mirorelModel).eD((IRequestHandler)new AuthorizationUrl(), RequestParams);
+                ((CommandRunner)(object)mirorelModel).eD(new AuthorizationUrl(), RequestParams);
             }
             catch (Exception ex)
             {

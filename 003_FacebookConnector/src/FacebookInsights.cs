@@ -125,7 +125,7 @@ namespace FacebookConnector
             }
             catch (ConnectorException ex)
             {
-                throw new ConnectorException((Exception)ex);
+                throw new ConnectorException(ex);
             }
         }
         protected internal override void Run(bool isAggregating)

@@ -73,7 +73,7 @@ namespace FacebookConnector
             context.iU();
         } else {
             try {
-                ((CommandRunner)context).eD((IRequestHandler)new OAuthConnector(), this.RequestParams);
+                ((CommandRunner)context).eD(new OAuthConnector(), this.RequestParams);
             } catch (global::System.Exception ex) {
                 throw new ConnectorException(ex);
             }

@@ -43,11 +43,11 @@ namespace FacebookConnector
             {
                 try
                 {
-                    RunRequest((IRequestHandler)new RelationInsert(), RequestParams, (IResponseSink)this);
+                    RunRequest(new RelationInsert(), RequestParams, this);
                 }
                 catch (ConnectorException ex)
                 {
-                    throw new ConnectorException((Exception)ex);
+                    throw new ConnectorException(ex);
                 }
             }
             Run(true);

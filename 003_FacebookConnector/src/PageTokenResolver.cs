@@ -28,7 +28,7 @@ namespace FacebookConnector
             // before returning, so the caller's parameters come out unchanged on success.
             parameters.hQ("RelationType", "accounts");
             parameters.hQ("Target", "me");
-            IParameterBag[] apiHfRList = ((CommandRunner)context).eK((IRequestHandler)new RelationSearch(), parameters);
+            IParameterBag[] apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
             string toLower = str.ToLower();
             bool flag2 = true;
             while (flag2) {
@@ -73,7 +73,7 @@ namespace FacebookConnector
                 }
                 else {
                     parameters.hQ("URL", str6);
-                    apiHfRList = ((CommandRunner)context).eK((IRequestHandler)new RelationSearch(), parameters);
+                    apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
                 }
             }
             flag = !Strings.vN(str2);
