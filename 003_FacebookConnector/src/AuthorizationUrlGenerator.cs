@@ -14,8 +14,7 @@ namespace FacebookConnector {
 			sb.Fg("<input name='grant_type' values='Code,Implicit' default='Code' desc='Authorization grant type. Only available for OAUTH v2.0.'/>");
 			sb.Fg("<output name='url' desc='The URL used to be user authorization.'/>");
 			sb.Fg("</mirorel:info>");
-			string ti = sb.ToString();
-			return ti;
+			return sb.ToString();
 		}
 
 		public void Execute(ActionContext request) {

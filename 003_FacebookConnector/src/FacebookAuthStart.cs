@@ -14,8 +14,7 @@ namespace FacebookConnector
             stringBuilder.Append("<input name='AuthType'    " + "description='An optional parameter to pass Facebook. Set the value to rerequest to request the " + "same permissions again if the user declined some of them.' />");
             stringBuilder.Append("<output name='URL' desc='The authorization URL, entered into a Web browser to obtain the verifier token and authorize your app.'/>");
             stringBuilder.Append("</mirorel:info>");
-            string result = stringBuilder.ToString();
-            return result;
+            return stringBuilder.ToString();
         }
         public void Execute(IRequestContext mirorelModel)
         {

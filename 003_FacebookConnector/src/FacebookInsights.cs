@@ -28,8 +28,7 @@ namespace FacebookConnector
             stringBuilder.Append("<output name='Time'           desc='The most recent date this insight data is relevant for.'/>");
             stringBuilder.Append("<output name='*'              desc='Entities may be returned with many values.' />");
             stringBuilder.Append("</mirorel:info>");
-            string result = stringBuilder.ToString();
-            return result;
+            return stringBuilder.ToString();
         }
         public void Execute(IRequestContext mirorelModel)
         {

@@ -12,8 +12,7 @@ namespace FacebookConnector
             stringBuilder.Append("<output name='id'             desc='Id of the returned entity.' />");
             stringBuilder.Append("<output name='*'              desc='Entities may be returned with many values.' />");
             stringBuilder.Append("</mirorel:info>");
-            string result = stringBuilder.ToString();
-            return result;
+            return stringBuilder.ToString();
         }
         public void Execute(IRequestContext model)
         {

@@ -27,8 +27,7 @@ namespace FacebookConnector {
           builder.Be("");
             builder.Be("<output name='facebook:*'     desc='Output will be dependent upon the search.' />");
           builder.Be("</mirorel:info>");
-          string result = builder.ToString();
-          return result;
+          return builder.ToString();
       }
       protected internal string DateFormat = "";
       protected internal string ApiVersion = "";

@@ -32,8 +32,7 @@ namespace FacebookConnector {
             builder.Be("<output name='OAuthAccessToken' desc='The access token.'/>");
             builder.Be("<output name='ExpiresIn' desc='The remaining lifetime on the access token.'/>");
             builder.Be("</mirorel:info>");
-          string result = builder.ToString();
-          return result;
+          return builder.ToString();
       }
       
       
