@@ -136,7 +136,7 @@ namespace FacebookConnector
             String path = GetSchemaPath(tableName, rsd);
             QueryRequest request = QueryRequest.d(path, headers);
             ExecutionSession executionSession = GetSession();
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
 
             ExecutionPlan plan = executionSession.G((String)request.W());
             // When no plan exists for the path, nothing runs and the rows come back from a fresh
@@ -923,7 +923,7 @@ namespace FacebookConnector
         protected internal ResultList<IParameterBag> ExecuteAndCollect(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, Object target, TokenRequest headers, int commandType, AuthLevel level) {
 
             
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
 
             QueryRequest request = new QueryRequest(query, queryArgs, depth, target, commandType, level, headers);
 
@@ -1080,11 +1080,11 @@ namespace FacebookConnector
             // A server-paged reader uses a context without options. The client-paged path keeps
             // its own options object.
             if ( mode.S(this.Connection, query) == PagingMode.H ) {
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 return new ServerPagedReader(this, this.Connection, context, request.u(), request.A(), request.W(), request.y());
             }
 
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
             IRequestContext pagedContext = GetSession().G(request, options);
             return new ClientPagedReader(this, this.Connection, pagedContext, request.u(), request.A(), request.W(), request.y());
         }
@@ -1104,13 +1104,13 @@ namespace FacebookConnector
                     return CreatePagedReader(query, request);
                 }
                 PagedReader firstReader = CreatePagedReader(query, request);
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 PagedReader serverReader = new ServerPagedReader(this, this.Connection, context, request.u(), request.A(), request.W(), request.y());
                 return new CombinedReader(firstReader, serverReader);
             }
             else if (this.Connection.x(DbOptions.ParallelLevel, 0) > 0
                     && this.Connection.S("ParallelLevel", 0) > 1) {
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 return new ParallelReader(this, this.Connection, context, request.u(), request.A(), request.E(), request.W(), request.y(), request.G());
             }
 

@@ -612,7 +612,7 @@ namespace FacebookConnector {
       Type handlerType = (Type)Connection.sC(DbOptions.TestConnectionOp);
       IRequestHandler handler = handlerType == null ? null : (IRequestHandler)Strings.Dw(handlerType);
       if (handler != null) {
-        IRequestContext context = GetSession().G((QueryRequest)null, (RequestOptions2)null);
+        IRequestContext context = GetSession().G((QueryRequest)null, (RowCollectingOptions)null);
         context.wo(handler);
       }
       else {

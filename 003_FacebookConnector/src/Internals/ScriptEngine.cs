@@ -267,7 +267,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Collects the rows a script pushes (A).</summary>
-	internal sealed class RequestOptions2 : RequestOptions
+	internal sealed class RowCollectingOptions : RequestOptions
 	{
 		private readonly ResultList<IParameterBag> rows = new ResultList<IParameterBag>();
 
@@ -281,9 +281,9 @@ namespace FacebookConnector
 	internal sealed class ScriptContext : RequestContext
 	{
 		public readonly QueryRequest Request;
-		public readonly RequestOptions2 Options;
+		public readonly RowCollectingOptions Options;
 
-		public ScriptContext(IParameterBag inputs, IDictionary<string, object> objects, QueryRequest request, RequestOptions2 options) : base(inputs, objects)
+		public ScriptContext(IParameterBag inputs, IDictionary<string, object> objects, QueryRequest request, RowCollectingOptions options) : base(inputs, objects)
 		{
 			Request = request;
 			Options = options;
@@ -587,7 +587,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>A context for a request: its inputs and the connection, query and parameters the operations read.</summary>
-		public IRequestContext G(QueryRequest request, RequestOptions2 options)
+		public IRequestContext G(QueryRequest request, RowCollectingOptions options)
 		{
 			IParameterBag input = RowFactory.q();
 			Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -608,7 +608,7 @@ namespace FacebookConnector
 				}
 				objects["parameters"] = request.A();
 			}
-			return new ScriptContext(input, objects, request, options ?? new RequestOptions2());
+			return new ScriptContext(input, objects, request, options ?? new RowCollectingOptions());
 		}
 
 		/// <summary>Runs the plan in the context; its rows go to the context's options.</summary>
@@ -786,7 +786,7 @@ namespace FacebookConnector
 					input.O("rows@next", next);
 				}
 				QueryRequest page = new QueryRequest(query, arguments, request.E(), target, request.G(), request.Level(), input);
-				IRequestContext pageContext = session.G(page, new RequestOptions2());
+				IRequestContext pageContext = session.G(page, new RowCollectingOptions());
 				IDataRequest data = owner.CreateDataRequest(pageContext, target, input);
 				data.Run();
 				ResultList<IParameterBag> pageRows = data.ea();
