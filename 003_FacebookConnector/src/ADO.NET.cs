@@ -170,7 +170,7 @@ return
   ColumnList<ParamSpec> parameters = null;
   ProviderConnection connection = null;
   FilterProviderBase filterProvider = null;
-  JsonParser columnModes = new JsonParser();
+  CaseInsensitiveMap columnModes = new CaseInsensitiveMap();
 
   public ConnectionDictionary<string, ColumnList<ColumnInfo>> results = new ConnectionDictionary<string, ColumnList<ColumnInfo>>();public string token=TokenFactory.CreateToken();
   internal QuerySettings(int a, CacheQuery y, ColumnList<ParamSpec> b, ProviderConnection c) {
@@ -219,7 +219,7 @@ return
     "_query";
    }
 
-   public void SetParameters(JsonParser a){if(a!=null){
+   public void SetParameters(CaseInsensitiveMap a){if(a!=null){
    this.columnModes=a;
    }}
 

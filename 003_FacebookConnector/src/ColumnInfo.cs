@@ -55,6 +55,6 @@ namespace FacebookConnector
         int FY(string str);
         void Fd(bool z);
         string Fw(string str);
-        JsonParser FT();
+        CaseInsensitiveMap FT();
     }
 }

@@ -16,7 +16,7 @@ namespace FacebookConnector
     private bool formatAsEntry = false;
     private EntityMetadata metadata = null;
     private string method = null;
-    protected internal JsonParser SelectedProperties = new JsonParser ();
+    protected internal CaseInsensitiveMap SelectedProperties = new CaseInsensitiveMap ();
     private SqlBuilder entryBuffer = new SqlBuilder();
     private SqlBuilder entryAttributes = new SqlBuilder();
     protected internal SqlBuilder KeyBuffer = new SqlBuilder();
@@ -34,7 +34,7 @@ namespace FacebookConnector
       }
     }
 
-    protected internal JsonParser PropertyMap = new JsonParser();
+    protected internal CaseInsensitiveMap PropertyMap = new CaseInsensitiveMap();
     private string keyName = null;
     protected internal int EntriesWritten = 0;
     private string container = "";

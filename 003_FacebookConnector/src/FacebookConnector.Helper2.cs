@@ -47,7 +47,7 @@ namespace FacebookConnector {
 					id = request.Bm("Target") + (isApp ? "/app_insights/" : "/insights/") + request.Bm("InsightName");
 				}
 
-				var parameters = new JsonParser();
+				var parameters = new CaseInsensitiveMap();
 				// Only filters that were supplied become query parameters, so an empty Period or
 				// date is left out of the address rather than sent blank.
 				if (!StringHelper.Df(request.Bm("Period"))) parameters.y("period", request.Bm("Period"));
@@ -90,7 +90,7 @@ namespace FacebookConnector {
 		/// caller only invokes this with at least one parameter, since an empty builder would make
 		/// the trimmed length negative.
 		/// </summary>
-		string BuildQueryString(JsonParser parameters) {
+		string BuildQueryString(CaseInsensitiveMap parameters) {
 			var builder = new SqlBuilder();
 			var keys = parameters.C();
 			while (keys.Fu()) {

@@ -382,7 +382,7 @@ namespace FacebookConnector
 		/// field "a" with subfield "b", and subfields sharing a field are grouped as "a{b,c}".
 		/// </summary>
 		private static void AppendSelectFields(SqlBuilder output, ColumnList<global::ColumnInfo> selected, ColumnList<ColumnInfo> columns) {
-			JsonParser fields = new JsonParser();
+			CaseInsensitiveMap fields = new CaseInsensitiveMap();
 			bool selectAll = false;
 
 			foreach (global::ColumnInfo column in selected.k()) {

@@ -39,9 +39,9 @@ namespace FacebookConnector {
 
 		private byte[] boundaryBytes = null;
 
-		private JsonParser requestHeaders = new JsonParser();
+		private CaseInsensitiveMap requestHeaders = new CaseInsensitiveMap();
 
-		private JsonParser formParameters = new JsonParser();
+		private CaseInsensitiveMap formParameters = new CaseInsensitiveMap();
 
 		private String queryData = "";
 
@@ -65,9 +65,9 @@ namespace FacebookConnector {
 
 		private Int32 statusCode = 0;
 
-		private JsonParser cookies = new JsonParser();
+		private CaseInsensitiveMap cookies = new CaseInsensitiveMap();
 
-		private JsonParser responseHeaders = new JsonParser();
+		private CaseInsensitiveMap responseHeaders = new CaseInsensitiveMap();
 		private byte[] receivedData = null;
 		private String receivedName = "";
 		private String receivedInfo = "";
@@ -655,8 +655,8 @@ namespace FacebookConnector {
 				this.SendFromTestFile(method);
 			} else {
 				responseText = null;
-				cookies = new JsonParser();
-				responseHeaders = new JsonParser();
+				cookies = new CaseInsensitiveMap();
+				responseHeaders = new CaseInsensitiveMap();
 				this.request.mr(url);
 				flag = !StringOps.V(method, "post");
 				if (!flag) {
@@ -1314,7 +1314,7 @@ namespace FacebookConnector {
 		/// <summary>
 		/// Generates the actual multipart form post request that will be used to submit the POST.
 		/// </summary>
-		private String BuildMultipartBody(JsonParser parameters) {
+		private String BuildMultipartBody(CaseInsensitiveMap parameters) {
 			SqlBuilder body = new SqlBuilder();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {
@@ -1365,7 +1365,7 @@ namespace FacebookConnector {
 		/// <summary>
 		/// This method assumes the data has already been URLEncoded.
 		/// </summary>
-		private static String BuildQueryString(JsonParser parameters) {
+		private static String BuildQueryString(CaseInsensitiveMap parameters) {
 			SqlBuilder query = new SqlBuilder();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {

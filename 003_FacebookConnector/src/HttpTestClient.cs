@@ -387,8 +387,8 @@ namespace FacebookConnector
 			// Clears the previous response state before sending, so one instance can be reused
 			// across requests.
 			accept2 = null;
-			responseHeaders = new JsonParser();
-			responseParams = new JsonParser();
+			responseHeaders = new CaseInsensitiveMap();
+			responseParams = new CaseInsensitiveMap();
 			httpClient.mr(requestUrl);
 
 			if (!StringHelper.Df(userAgent)) {
@@ -839,7 +839,7 @@ namespace FacebookConnector
 		/// Each part is a disposition line, a blank line, the value, LF, the boundary line, LF. The
 		/// boundary is created on first use.
 		/// </summary>
-		private string BuildFormData(JsonParser parameterCollection) {
+		private string BuildFormData(CaseInsensitiveMap parameterCollection) {
 			SqlBuilder retVal = new SqlBuilder();
 
 			KeyEnumerator keys = parameterCollection.C();

@@ -41,10 +41,10 @@ namespace FacebookConnector
         byte[] GetResponseBytes();
         Stream GetResponseStream();
         /// <summary>
-        /// Headers, cookies and parameters are exposed as JsonParser values.
+        /// Headers, cookies and parameters are exposed as CaseInsensitiveMap values.
         /// </summary>
-        JsonParser GetResponseHeaders();
-        JsonParser GetCookies();
+        CaseInsensitiveMap GetResponseHeaders();
+        CaseInsensitiveMap GetCookies();
         /// <summary>
         /// GetProxyType and GetProxyPort have no matching setters, unlike the other proxy members.
         /// </summary>
@@ -54,8 +54,8 @@ namespace FacebookConnector
         void SetAccept(string str);
         string GetReferer();
         void SetReferer(string str);
-        JsonParser GetHeaders();
-        void SetHeaders(JsonParser headers);
+        CaseInsensitiveMap GetHeaders();
+        void SetHeaders(CaseInsensitiveMap headers);
         string GetUserAgent();
         void SetUserAgent(string str);
         string GetProxyServer();
@@ -92,8 +92,8 @@ namespace FacebookConnector
         string GetCertificate();
         string GetCertificateStore();
         void SetCertificate(string str);
-        JsonParser GetParameters();
-        void SetParameters(JsonParser parameters);
+        CaseInsensitiveMap GetParameters();
+        void SetParameters(CaseInsensitiveMap parameters);
         /// <summary>
         /// SetCookie takes a name and a value. GetCookie reads one by name.
         /// </summary>

@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 namespace FacebookConnector {
 	internal class JsonBase : ConverterBase {
-		protected internal JsonParser ElementPaths;
+		protected internal CaseInsensitiveMap ElementPaths;
 		protected internal ColumnInfo CurrentNode;
 		protected internal ColumnInfo BackupNode;
 		protected internal string ArrayRootPath;
@@ -16,14 +16,14 @@ namespace FacebookConnector {
 		protected internal System.Exception Error;
 		protected internal string TextEncoding = "utf-8";
 		private int pushMode = ModeEachEntry;
-		protected internal JsonParser RenamedKeys = new JsonParser();
+		protected internal CaseInsensitiveMap RenamedKeys = new CaseInsensitiveMap();
 		protected internal ConnectionDictionary<string, ItemList<string>> ElementValues = new ConnectionDictionary<string, ItemList<string>>();
 		protected internal ConnectionDictionary<string, string> IncludedPaths = new ConnectionDictionary<string, string>();
 		protected internal ConnectionDictionary<string, string> StructuredPaths = new ConnectionDictionary<string, string>();
 		protected internal ConnectionDictionary<string, string> WildcardMap = new ConnectionDictionary<string, string>();
-		internal JsonParser KeyedPathMap = new JsonParser();
+		internal CaseInsensitiveMap KeyedPathMap = new CaseInsensitiveMap();
 		private string delimiter = ",";
-		private JsonParser aggregatePaths = new JsonParser();
+		private CaseInsensitiveMap aggregatePaths = new CaseInsensitiveMap();
 		private string outputFormat = JsonMode;
 		private bool jsonBufferOption = true;
 		private bool rootMode = false;
@@ -78,17 +78,17 @@ namespace FacebookConnector {
 				SetRootMode(true);
 			}
 		}
-		public void ConvertSingle(string input, JsonParser columnMap, string path, bool keepEmptyArrays) {
+		public void ConvertSingle(string input, CaseInsensitiveMap columnMap, string path, bool keepEmptyArrays) {
 			ColumnList<string> paths = new ColumnList<string>();
 			paths.Add(path);
 			ConvertWithPaths(input, columnMap, paths, keepEmptyArrays);
 		}
-		public void ConvertWithPaths(string input, JsonParser columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
+		public void ConvertWithPaths(string input, CaseInsensitiveMap columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
 			Configure(columnMap, paths, keepEmptyArrays);
 			ApplyPrefix(input);
 			Flush();
 		}
-		public void Configure(JsonParser columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
+		public void Configure(CaseInsensitiveMap columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
 			Tracker = new NodeTracker(this, this);
 			Tracker.V(false);
 			Tracker.t(false);
@@ -155,7 +155,7 @@ namespace FacebookConnector {
 			string normalized = NormalizePath(path);
 			StructuredPaths.o(normalized, normalized);
 		}
-		public void SetNameMap(JsonParser map) {
+		public void SetNameMap(CaseInsensitiveMap map) {
 			RenamedKeys = MapNames(map);
 		}
 		public string NormalizePath(string path) {
@@ -242,11 +242,11 @@ namespace FacebookConnector {
 			}
 			return path;
 		}
-		public JsonParser MapNames(JsonParser map) {
+		public CaseInsensitiveMap MapNames(CaseInsensitiveMap map) {
 			return MapKeys(map, false);
 		}
-		public JsonParser MapKeys(JsonParser map, bool keepTrailingIndex) {
-			JsonParser result = new JsonParser();
+		public CaseInsensitiveMap MapKeys(CaseInsensitiveMap map, bool keepTrailingIndex) {
+			CaseInsensitiveMap result = new CaseInsensitiveMap();
 			if (map == null) {
 				return result;
 			}
@@ -261,7 +261,7 @@ namespace FacebookConnector {
 		public void SetHandler(ServiceBase handler) {
 			Handler = handler;
 		}
-		public void SetPathFilters(JsonParser filters) {
+		public void SetPathFilters(CaseInsensitiveMap filters) {
 			aggregatePaths = MapNames(filters);
 		}
 		public void SetFormat(string format) {
@@ -284,7 +284,7 @@ namespace FacebookConnector {
 			bool batched = Handler != null && batchSize > 0;
 			if (sortColumns && IsRootMode()) {
 				if (PendingNodes.i() > 0) {
-					StringHelper.h((JsonParser)(object)PendingNodes.i(0).FT());
+					StringHelper.h((CaseInsensitiveMap)(object)PendingNodes.i(0).FT());
 				}
 				ElementValues = NodeFactory.D(ElementValues);
 				PendingValueBuffers = NodeFactory.h(PendingValueBuffers);

@@ -322,7 +322,7 @@ namespace FacebookConnector {
 	sealed class IncludeTag : ScriptElement {
 		private TagElement element;
 		private ValueExpression file;
-		private JsonParser cache = new JsonParser();
+		private CaseInsensitiveMap cache = new CaseInsensitiveMap();
 		private bool resolveLocal = false;
 		private string language = null;
 

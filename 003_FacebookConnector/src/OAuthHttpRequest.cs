@@ -8,7 +8,7 @@ namespace FacebookConnector {
         protected internal abstract void Execute();
 
         protected internal string requestUrl = null;
-        protected internal JsonParser headers = new JsonParser();
+        protected internal CaseInsensitiveMap headers = new CaseInsensitiveMap();
         protected internal String[] paramNames = null;
         protected internal String[] paramValues = null;
         protected internal String[] fileNames = null;
@@ -31,7 +31,7 @@ namespace FacebookConnector {
         protected internal String proxyServer = null;
         protected internal String retryUrl = null;
         protected internal String boundary = null;
-        protected internal JsonParser queryParams = new JsonParser();
+        protected internal CaseInsensitiveMap queryParams = new CaseInsensitiveMap();
         protected internal int timeoutSeconds = 60;
         protected internal String outputFile = null;
         protected internal String filePath = null;
@@ -40,11 +40,11 @@ namespace FacebookConnector {
         protected internal String accept2 = null;
         protected internal byte[] fileData = null;
         protected internal bool keepAlive = true;
-        protected internal JsonParser responseHeaders = new JsonParser();
-        protected internal JsonParser responseParams = new JsonParser();
+        protected internal CaseInsensitiveMap responseHeaders = new CaseInsensitiveMap();
+        protected internal CaseInsensitiveMap responseParams = new CaseInsensitiveMap();
         protected internal byte[] body = new byte[0];
         protected internal byte[] responseData = new byte[0];
-        protected internal JsonParser postParams = new JsonParser();
+        protected internal CaseInsensitiveMap postParams = new CaseInsensitiveMap();
         protected internal string errorMessage = null;
         protected internal byte[] requestData = null;
         protected internal string httpVersion = "1.1";
@@ -65,7 +65,7 @@ namespace FacebookConnector {
 
         public abstract void AddFormFile(string name, string value);
 
-        protected internal string BuildQueryString(JsonParser parameters) {
+        protected internal string BuildQueryString(CaseInsensitiveMap parameters) {
 
             SqlBuilder builder = new SqlBuilder();
 
@@ -195,21 +195,21 @@ namespace FacebookConnector {
 
         public void ResetRequest() {
 
-            headers = new JsonParser();
+            headers = new CaseInsensitiveMap();
             paramNames = null;
             paramValues = null;
-            queryParams = new JsonParser();
+            queryParams = new CaseInsensitiveMap();
             filePath = null;
-            postParams = new JsonParser();
+            postParams = new CaseInsensitiveMap();
         }
 
-        public JsonParser ResponseHeaders() {
-            JsonParser result = responseHeaders;
+        public CaseInsensitiveMap ResponseHeaders() {
+            CaseInsensitiveMap result = responseHeaders;
             return result;
         }
 
-        public JsonParser ResponseParams() {
-            JsonParser result = responseParams;
+        public CaseInsensitiveMap ResponseParams() {
+            CaseInsensitiveMap result = responseParams;
             return result;
         }
 
@@ -250,12 +250,12 @@ namespace FacebookConnector {
             requestUrl = value;
         }
 
-        public void Headers(JsonParser value) {
+        public void Headers(CaseInsensitiveMap value) {
             headers = value;
         }
 
-        public JsonParser Headers() {
-            JsonParser result = headers;
+        public CaseInsensitiveMap Headers() {
+            CaseInsensitiveMap result = headers;
             return result;
         }
 
@@ -394,12 +394,12 @@ namespace FacebookConnector {
             boundary = value;
         }
 
-        public JsonParser QueryParams() {
-            JsonParser result = queryParams;
+        public CaseInsensitiveMap QueryParams() {
+            CaseInsensitiveMap result = queryParams;
             return result;
         }
 
-        public void QueryParams(JsonParser value) {
+        public void QueryParams(CaseInsensitiveMap value) {
             queryParams = value;
         }
 

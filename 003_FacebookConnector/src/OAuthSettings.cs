@@ -141,14 +141,14 @@ namespace FacebookConnector {
 			}
             extraValue = value; 
         }
-        public JsonParser Params() { JsonParser value = parameters; return value; }
-        public void Params(JsonParser value) { 
+        public CaseInsensitiveMap Params() { CaseInsensitiveMap value = parameters; return value; }
+        public void Params(CaseInsensitiveMap value) { 
             if (value == null) {
-				value = new JsonParser();
+				value = new CaseInsensitiveMap();
 			}
             parameters = value; 
         }
-        public JsonParser ExtraParams() { JsonParser value = extraParams; return value; }
+        public CaseInsensitiveMap ExtraParams() { CaseInsensitiveMap value = extraParams; return value; }
         public bool UseJwt() { bool value = useJwt; return value; }
         public void UseJwt(bool value) { 
             useJwt = value; 
@@ -439,9 +439,9 @@ namespace FacebookConnector {
 
 		private string postData = "";
 
-		private JsonParser parameters = new JsonParser();
+		private CaseInsensitiveMap parameters = new CaseInsensitiveMap();
 
-		private JsonParser extraParams = new JsonParser();
+		private CaseInsensitiveMap extraParams = new CaseInsensitiveMap();
 
         private string reserved = "";
         

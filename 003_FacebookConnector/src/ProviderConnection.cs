@@ -619,7 +619,7 @@ namespace FacebookConnector {
     /// </summary>
     /// <param name="nestedconnection">Semicolon-separated list of properties.</param>
     public void LoadSettingsString(string nestedconnection) {
-      JsonParser parse = TypeMapper.c(nestedconnection);
+      CaseInsensitiveMap parse = TypeMapper.c(nestedconnection);
       KeyEnumerator config = parse.C();
       while (config.Fu()) {
         string nestedkey = (string)config.Fm();
@@ -655,7 +655,7 @@ namespace FacebookConnector {
         endIndex--;
       }
       content = StringOps.O(content, startIndex, endIndex + 1).Replace("\r\n", "\n").Replace("\n", ";");
-      JsonParser parse = TypeMapper.c(content);
+      CaseInsensitiveMap parse = TypeMapper.c(content);
       KeyEnumerator config = parse.C();
       while (config.Fu()) {
         string connectionProperty = (string)config.Fm();
@@ -1194,7 +1194,7 @@ namespace FacebookConnector {
     }
 
     public ColumnList<ColumnInfo> GetSchemaQueryResult(string tableName, bool isScript) {
-      JsonParser parameters = new JsonParser();
+      CaseInsensitiveMap parameters = new CaseInsensitiveMap();
       parameters.y("@info", "1");
       string schemaPath = BuildSchemaPath(tableName, isScript);
       ColumnList<ColumnInfo> results = this.ExecuteQuery(schemaPath, parameters, 1, ExecuteOption.Info);
@@ -1202,7 +1202,7 @@ namespace FacebookConnector {
     }
 
     public ColumnList<ColumnInfo> RunSchemaQuery(string schemaPath) {
-      JsonParser parameters = new JsonParser();
+      CaseInsensitiveMap parameters = new CaseInsensitiveMap();
       parameters.y("@info", "1");
       ColumnList<ColumnInfo> results = this.ExecuteQuery(schemaPath, parameters, 1, ExecuteOption.Info);
       return results;
@@ -1650,7 +1650,7 @@ namespace FacebookConnector {
     /// <summary>
     /// Execute the script with the given parameters.
     /// </summary>
-    public ColumnList<ColumnInfo> ExecuteQuery(string queryString, JsonParser parameterMap, int queryResult, ExecuteOption option) {
+    public ColumnList<ColumnInfo> ExecuteQuery(string queryString, CaseInsensitiveMap parameterMap, int queryResult, ExecuteOption option) {
       RefreshOAuthToken(option);
       if (QueryHandler != null) {
         QueryHandler.SetParameters(parameterMap);
@@ -1662,7 +1662,7 @@ namespace FacebookConnector {
     /// <summary>
     /// Execute the compiled operation with the given parameters.
     /// </summary>
-    public ColumnList<ColumnInfo> ExecuteCompiledQuery(IOperation operation, JsonParser parameterMap, int queryResult, ExecuteOption option) {
+    public ColumnList<ColumnInfo> ExecuteCompiledQuery(IOperation operation, CaseInsensitiveMap parameterMap, int queryResult, ExecuteOption option) {
       RefreshOAuthToken(option);
       if (QueryHandler != null) {
         QueryHandler.SetParameters(parameterMap);
@@ -1685,9 +1685,9 @@ namespace FacebookConnector {
       }
     }
 
-    internal ColumnList<ColumnInfo> ExecuteRequest(object query, JsonParser parameterMap, int queryResult, ExecuteOption option) {
+    internal ColumnList<ColumnInfo> ExecuteRequest(object query, CaseInsensitiveMap parameterMap, int queryResult, ExecuteOption option) {
       if (parameterMap == null) {
-        parameterMap = new JsonParser();
+        parameterMap = new CaseInsensitiveMap();
       }
       if (Session == null) {
         this.OpenConnection();
@@ -1859,12 +1859,12 @@ namespace FacebookConnector {
       return results;
     }
 
-    private ColumnList<ColumnInfo> ApplyClientFilter(ColumnList<ColumnInfo> results, JsonParser argMap, string tablename) {
+    private ColumnList<ColumnInfo> ApplyClientFilter(ColumnList<ColumnInfo> results, CaseInsensitiveMap argMap, string tablename) {
       ProviderConnection filterConnection = new ProviderConnection();
       try {
         filterConnection.OpenConnection();
         if (argMap == null) {
-          argMap = new JsonParser();
+          argMap = new CaseInsensitiveMap();
         }
         tPm session = new tPm((string)null, (string)null, CreateEngineFactory());
         ConfigurationSettings[] handlers = new ConfigurationSettings[1];
@@ -1959,7 +1959,7 @@ namespace FacebookConnector {
       return builder.ToString();
     }
 
-    public void SetNextPage(ColumnInfo lastRow, JsonParser parameters, string query, QuerySettings handler) {
+    public void SetNextPage(ColumnInfo lastRow, CaseInsensitiveMap parameters, string query, QuerySettings handler) {
       string next = lastRow.FP("rows@next");
       if (!(next == null || next.Equals("") || pendingPage != null && next.Equals(pendingPage.t))) {
         parameters.y("rows@next", next);
@@ -2000,7 +2000,7 @@ namespace FacebookConnector {
         bool hasPattern = !StringHelper.Df(pattern);
         ColumnList<ColumnInfo> v = new ColumnList<ColumnInfo>();
         try {
-          JsonParser parameters = new JsonParser();
+          CaseInsensitiveMap parameters = new CaseInsensitiveMap();
           ColumnList<ColumnInfo> tablenames = new ColumnList<ColumnInfo>();
           List<string> allnames = new List<string>();
           ColumnInfo cached = GetCachedTableEntry(connectionKey, pattern, kind, schemaCacheDuration);
@@ -2252,7 +2252,7 @@ namespace FacebookConnector {
     }
 
     private ColumnList<ColumnInfo> GetEmbeddedSchemas(string pattern) {
-      JsonParser parameters = new JsonParser();
+      CaseInsensitiveMap parameters = new CaseInsensitiveMap();
       FacebookTables platform = GetPlatformInfo();
       ColumnList<ColumnInfo> results = new ColumnList<ColumnInfo>();
       string[] scripts = platform.t();
@@ -2588,7 +2588,7 @@ namespace FacebookConnector {
       ColumnList<ColumnInfo> columns = new ColumnList<ColumnInfo>();
       string script = "sys_tablecolumns.rsd";
       string path = StringHelper.L(GetRootLocation(), script);
-      JsonParser parameters = new JsonParser();
+      CaseInsensitiveMap parameters = new CaseInsensitiveMap();
       parameters.y("TableName", tableName);
       ConnectionWrapper cacheSession = null;
       try {
@@ -2638,7 +2638,7 @@ namespace FacebookConnector {
       FacebookTables platform = GetPlatformInfo();
       if (StringHelper.i(StringHelper.L(GetRootLocation(), script)) || platform.D(script)) {
         string path = StringHelper.L(GetRootLocation(), script);
-        JsonParser parameters = new JsonParser();
+        CaseInsensitiveMap parameters = new CaseInsensitiveMap();
         IOperation operation = null;
         if (OperationRegistry.OperationTypeOverrides != null && OperationRegistry.OperationTypeOverrides.ContainsKey(path)) {
           operation = (IOperation)Converter.D(OperationRegistry.OperationTypeOverrides.t(path));
@@ -3291,7 +3291,7 @@ namespace FacebookConnector {
     public ColumnList<ColumnInfo> GetStoredProcedures(string procname) {
       ColumnList<ColumnInfo> results = new ColumnList<ColumnInfo>();
       ColumnList<ColumnInfo> procedures = GetAllTableSchemas(ObjectKind.All);
-      JsonParser parameters = new JsonParser();
+      CaseInsensitiveMap parameters = new CaseInsensitiveMap();
       string script = "sys_sps.rsd";
       string cacheTable = "sys_sps";
       if (StringHelper.i(StringHelper.L(GetRootLocation(), script)) || GetPlatformInfo().D(script)) {
@@ -3410,7 +3410,7 @@ namespace FacebookConnector {
               infoMetaCache = null;
             }
           }
-          JsonParser spCall = new JsonParser();
+          CaseInsensitiveMap spCall = new CaseInsensitiveMap();
           ColumnInfo description = Session.W();
           description.Fc("description", "Stored procedure listing from sys script.");
           if (!(infoMetaCache != null && infoMetaCache.i() != 0)) {
@@ -3607,7 +3607,7 @@ namespace FacebookConnector {
     }
 
     public void SetIsolationLevel(int level) {
-      JsonParser pMap = new JsonParser();
+      CaseInsensitiveMap pMap = new CaseInsensitiveMap();
       pMap.y("Verb", "SETISOLATIONLEVEL");
       switch (level) {
         case (int)System.Data.IsolationLevel.ReadUncommitted:
@@ -3630,30 +3630,30 @@ namespace FacebookConnector {
     }
 
     public void BeginTransaction() {
-      JsonParser pMap = new JsonParser();
+      CaseInsensitiveMap pMap = new CaseInsensitiveMap();
       pMap.y("Verb", "BEGIN");
       RunTransactionScript(pMap);
     }
 
     public void CommitTransaction() {
-      JsonParser pMap = new JsonParser();
+      CaseInsensitiveMap pMap = new CaseInsensitiveMap();
       pMap.y("Verb", "COMMIT");
       RunTransactionScript(pMap);
     }
 
     public void RollbackTransaction() {
-      JsonParser pMap = new JsonParser();
+      CaseInsensitiveMap pMap = new CaseInsensitiveMap();
       pMap.y("Verb", "ROLLBACK");
       RunTransactionScript(pMap);
     }
 
-    private ColumnList<ColumnInfo> RunTransactionScript(JsonParser pMap) {
+    private ColumnList<ColumnInfo> RunTransactionScript(CaseInsensitiveMap pMap) {
       string script = "sys_transaction.rsd";
       ColumnList<ColumnInfo> results = RunSystemScript(script, pMap);
       return results;
     }
 
-    private ColumnList<ColumnInfo> RunSystemScript(string script, JsonParser parameterMap) {
+    private ColumnList<ColumnInfo> RunSystemScript(string script, CaseInsensitiveMap parameterMap) {
       if (!(StringHelper.i(StringHelper.L(GetRootLocation(), script)) || GetPlatformInfo().D(script))) {
         return null;
       }

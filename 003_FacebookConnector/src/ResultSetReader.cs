@@ -867,7 +867,7 @@ namespace FacebookConnector
         /// <summary>
         /// The internal Cache manager.
         /// </summary>
-        public JsonParser Filter;
+        public CaseInsensitiveMap Filter;
         /// <summary>
         /// The index of the current result being populated.  Used when generating information_schema tables.
         /// </summary>
@@ -882,7 +882,7 @@ namespace FacebookConnector
         /// <param name="resolvers">The mapping of Column Ordinal to Entity Building functions</param>
         /// <param name="filter">Internal cache object reference</param>
         /// <param name="connection">Connection object reference</param>
-        public ResultGroup(int groupIndex, CacheQuery query, ConnectionDictionary<string, ColumnList<ColumnInfo>> groups, ColumnList<ParamSpec> resolvers, JsonParser filter, ProviderConnection connection)
+        public ResultGroup(int groupIndex, CacheQuery query, ConnectionDictionary<string, ColumnList<ColumnInfo>> groups, ColumnList<ParamSpec> resolvers, CaseInsensitiveMap filter, ProviderConnection connection)
         {
             GroupIndex = groupIndex;
             Query = query;

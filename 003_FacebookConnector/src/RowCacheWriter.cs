@@ -42,7 +42,7 @@ namespace FacebookConnector {
     // For later rows, unless the schema is ignored, boolean columns are gathered again from every
     // entity's properties. The list is never cleared here, so the same name can be added more than
     // once.
-    JsonParser entities=((IDataSource)(object)context).k().aqf.V;KeyEnumerator keys=entities.C();while(keys.Fu()){EntityMetadata entity=(EntityMetadata)entities.t(keys.Fm());ElementList properties=entity.app;int j;for(j=0;j<properties.y();j++){PropertyDescriptor property=(PropertyDescriptor)properties.V(j);if(property.g.ToString().ToLower().StartsWith("bool")){
+    CaseInsensitiveMap entities=((IDataSource)(object)context).k().aqf.V;KeyEnumerator keys=entities.C();while(keys.Fu()){EntityMetadata entity=(EntityMetadata)entities.t(keys.Fm());ElementList properties=entity.app;int j;for(j=0;j<properties.y();j++){PropertyDescriptor property=(PropertyDescriptor)properties.V(j);if(property.g.ToString().ToLower().StartsWith("bool")){
     booleanColumns.Add(property.j);
     }}}}}ColumnInfo copy=context.Fd();ResultRow source=((RecordWrapper)(object)a).t();ResultRow target=((RecordWrapper)(object)copy).t();
     target.BO(source,false);

@@ -1154,7 +1154,7 @@ namespace FacebookConnector
 				this.errorRecords.Clear();
 				JsonBase parser = new JsonBase(this.Context);
 				parser.SetHandler(this);
-				parser.ConvertSingle(response, new JsonParser(), "/json/error", true);
+				parser.ConvertSingle(response, new CaseInsensitiveMap(), "/json/error", true);
 				flag = this.errorRecords.y() <= 0;
 				if(!flag)
 				{

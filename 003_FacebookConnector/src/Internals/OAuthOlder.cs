@@ -163,9 +163,9 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The values of the names of a row that fit a pattern with a * (Tj), keyed by the part the * stands for.</summary>
-		public static JsonParser Tj(ColumnInfo row, string pattern)
+		public static CaseInsensitiveMap Tj(ColumnInfo row, string pattern)
 		{
-			JsonParser values = new JsonParser();
+			CaseInsensitiveMap values = new CaseInsensitiveMap();
 			int star = pattern.IndexOf('*');
 			string prefix = star < 0 ? pattern : pattern.Substring(0, star);
 			if (row != null)

@@ -48,9 +48,9 @@ namespace FacebookConnector
 	internal sealed class ScriptScope
 	{
 		public ScriptStack g = new ScriptStack();
-		public JsonParser V = new JsonParser();
+		public CaseInsensitiveMap V = new CaseInsensitiveMap();
 		public object F;
-		public readonly JsonParser Settings = new JsonParser();
+		public readonly CaseInsensitiveMap Settings = new CaseInsensitiveMap();
 	}
 
 	/// <summary>The scripts being run: J counts them, i gives the innermost.</summary>
@@ -130,9 +130,9 @@ namespace FacebookConnector
 	/// A map keyed by name without case (the HTTP components' headers, cookies and parameters, the
 	/// writers' property maps): y puts, t gets, b counts, C walks the keys.
 	/// </summary>
-	internal class JsonParser : Dictionary<string, object>
+	internal class CaseInsensitiveMap : Dictionary<string, object>
 	{
-		public JsonParser() : base(StringComparer.OrdinalIgnoreCase)
+		public CaseInsensitiveMap() : base(StringComparer.OrdinalIgnoreCase)
 		{
 		}
 
