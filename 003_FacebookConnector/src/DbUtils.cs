@@ -128,7 +128,7 @@ namespace FacebookConnector
 
         
         public ResultList<IParameterBag> ParseSchemaFile(String tableName, bool rsd) {
-            TokenRequest headers = new TokenRequest();
+            NameValueTable headers = new NameValueTable();
             // The "@info" header asks the script to return its info block rather than execute, and
             // the rows are collected through the options object.
             headers.O("@info", "1");
@@ -348,7 +348,7 @@ namespace FacebookConnector
          * <param name="headers"> the request headers</param>
          * <returns> a ResultSet with information about the query and any response it might have</returns>
          */
-        protected virtual IResultSet ExecuteQueryCore(SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, String requestKey, TokenRequest headers)
+        protected virtual IResultSet ExecuteQueryCore(SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, String requestKey, NameValueTable headers)
         {
             int cmdType = 0;
             // Maps the statement to the request command type: 0 for calls and stored procedures
@@ -920,7 +920,7 @@ namespace FacebookConnector
             batchInfo.N(table, batchId, rows, affected);
 
         }
-        protected internal ResultList<IParameterBag> ExecuteAndCollect(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, Object target, TokenRequest headers, int commandType, AuthLevel level) {
+        protected internal ResultList<IParameterBag> ExecuteAndCollect(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, Object target, NameValueTable headers, int commandType, AuthLevel level) {
 
             
             RowCollectingOptions options = new RowCollectingOptions();
@@ -1052,14 +1052,14 @@ namespace FacebookConnector
             return -1;
         }
 
-        public virtual IDataRequest CreateDataRequest(IRequestContext context, Object retObj, TokenRequest headers)
+        public virtual IDataRequest CreateDataRequest(IRequestContext context, Object retObj, NameValueTable headers)
         {
             
             
             IDataRequest request = new SyncDataRequest(GetSession(), context, retObj, headers);
             return request;
         }
-        internal virtual IDataRequest CreateHttpRequest(IRequestContext context, Object retObj, EvdeFen.Sql.SQLQuery query, TokenRequest headers, RequestOptions options)
+        internal virtual IDataRequest CreateHttpRequest(IRequestContext context, Object retObj, EvdeFen.Sql.SQLQuery query, NameValueTable headers, RequestOptions options)
         {
             IDataRequest request;
             // With UseNewHttpApi set, a LegacyHttpRequest is created. Otherwise an HttpRequest2 is
@@ -1089,7 +1089,7 @@ namespace FacebookConnector
             return new ClientPagedReader(this, this.Connection, pagedContext, request.u(), request.A(), request.W(), request.y());
         }
 
-        internal ResultSource CreateReader(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, int cmdType, String requestKey, TokenRequest headers) {
+        internal ResultSource CreateReader(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, int cmdType, String requestKey, NameValueTable headers) {
 
             QueryRequest request = new QueryRequest(query, queryArgs, depth, requestKey, cmdType, AuthLevel.LoaderForRowElement, headers);
 

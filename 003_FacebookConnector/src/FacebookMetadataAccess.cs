@@ -35,7 +35,7 @@ namespace FacebookConnector {
 		/// Maps each lower-cased sys_tablesviews column name to its position. It is built only
 		/// inside GetTablesViewsMetadata, and ListTablesViews sizes and fills its rows from it.
 		/// </summary>
-		private static TokenRequest tablesViewsColumnIndex = null;
+		private static NameValueTable tablesViewsColumnIndex = null;
 		/// <summary>
 		/// Custom column specs parsed from configuration. Each list is parsed only while it is
 		/// null. A parse that finds no configuration stores an empty list, so it is not attempted
@@ -1199,7 +1199,7 @@ namespace FacebookConnector {
 							tablesViewsMetadata.Add(ColumnDefinitionFactory.p("EvdeFen", "Facebook", "sys_tablesviews", customColumn.ColumnName, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
-					FacebookMetadataAccess.tablesViewsColumnIndex = new TokenRequest();
+					FacebookMetadataAccess.tablesViewsColumnIndex = new NameValueTable();
 					// Every position up to the final ordinal is indexed, custom columns included,
 					// with lower-cased names as keys.
 					for (int index = 0; index < ordinal; index++) {
@@ -1319,7 +1319,7 @@ namespace FacebookConnector {
 			list.Add(ColumnDefinitionFactory.p(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 			list.Add(ColumnDefinitionFactory.p(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			list.Add(ColumnDefinitionFactory.p(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			TokenRequest extraInfo = new TokenRequest();
+			NameValueTable extraInfo = new NameValueTable();
 			// IsPseudoColumn is created through the factory overload that accepts extra info, and
 			// is itself marked as pseudo.
 			extraInfo.O("IsPseudoColumn", "true");

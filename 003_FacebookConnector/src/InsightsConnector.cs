@@ -57,7 +57,7 @@ namespace FacebookConnector {
                 }
                 id = pLstInputs.wn("Target") + pth;
               }
-              var query = new TokenRequest();
+              var query = new NameValueTable();
               if(!Strings.vN(pLstInputs.wn("InsightName"))){
                 query.O("metric",pLstInputs.wn("InsightName"));
               }
@@ -120,7 +120,7 @@ namespace FacebookConnector {
       /// Joins the pairs as key=value&amp;... without encoding the values, then drops the trailing
       /// &amp;; for metric=a and period=day it gives "metric=a&amp;period=day".
       /// </summary>
-      private String BuildQueryString(TokenRequest pNameValueCollection){
+      private String BuildQueryString(NameValueTable pNameValueCollection){
         TextBuilder sbStr = new TextBuilder();
         var enu = pNameValueCollection.y();
         while(enu.wD()){

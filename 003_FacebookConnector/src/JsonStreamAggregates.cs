@@ -11,18 +11,18 @@ namespace FacebookConnector
 		internal bool IsKeyPending;
 		private bool forceTracking;
 		private bool trackPending;
-		private TokenRequest pendingKeys;
+		private NameValueTable pendingKeys;
 		private AggregateState aggregate;
 		private string lastText;
 
-		public override void LoadTokens(TokenRequest b)
+		public override void LoadTokens(NameValueTable b)
 		{
 			base.LoadTokens(b);
 			if (akh)
 			{
 				// pendingKeys holds requested keys not yet seen; once empty, tracking stops to
 				// save work on the rest of the stream.
-				pendingKeys = new TokenRequest(ajz.G());
+				pendingKeys = new NameValueTable(ajz.G());
 				KeyCursor e = ajz.y();
 				for (string f; e.wD() ; )
 				{

@@ -21,7 +21,7 @@ namespace FacebookConnector
 			return e;
 		}
 
-		public override void LoadTokens(TokenRequest e)
+		public override void LoadTokens(NameValueTable e)
 		{
 			// This class builds its column names from paths and cannot use a requested key map.
 			throw new FilterException("JsonStreamFlatten", "ElementMap is not available here.  Please use JsonStream, JsonStreamIndexed or JsonStreamAggregates");

@@ -25,7 +25,7 @@ namespace FacebookConnector
 		private CountingMap<string, int> counterSlots;
 		private int keyColumn;
 
-		public override void LoadTokens(TokenRequest b)
+		public override void LoadTokens(NameValueTable b)
 		{
 			base.LoadTokens(b);
 			// Scans the requested keys once so later steps know whether any key ends with "]"

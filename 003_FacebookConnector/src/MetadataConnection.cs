@@ -34,7 +34,7 @@ namespace FacebookConnector {
       string scriptName = "sys_transaction.rsd";
       // The script is used when the file exists or the schema already holds it under that name.
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "GETAUTOCOMMIT");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ResultList<IParameterBag> rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
@@ -56,7 +56,7 @@ namespace FacebookConnector {
     public override void SetAutoCommit(bool IsAutoCommit) {
       string scriptName = "sys_transaction.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "SETAUTOCOMMIT");
         input.O("AutoCommit", IsAutoCommit ? "true" : "false");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
@@ -72,7 +72,7 @@ namespace FacebookConnector {
     public override void BeginTransaction() {
       string scriptName = "sys_transaction.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "BEGIN");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
@@ -84,7 +84,7 @@ namespace FacebookConnector {
     public override void CommitTransaction() {
       string scriptName = "sys_transaction.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "COMMIT");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
@@ -96,7 +96,7 @@ namespace FacebookConnector {
     public override void RollbackTransaction() {
       string scriptName = "sys_transaction.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "ROLLBACK");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
@@ -123,7 +123,7 @@ namespace FacebookConnector {
     public override void SetIsolationLevel(int level) {
       string scriptName = "sys_transaction.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         input.O("Verb", "SETISOLATIONLEVEL");
         switch(level){
           case (int)System.Data.IsolationLevel.ReadUncommitted:
@@ -211,7 +211,7 @@ namespace FacebookConnector {
       string scriptName = "sys_schemas.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Catalog != null) {
           input.O("CatalogName", Catalog);
         }
@@ -220,7 +220,7 @@ namespace FacebookConnector {
           using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
             while (enumerator.MoveNext()) {
               IParameterBag row = enumerator.Current;
-              TokenRequest properties = GetMetadataProperties(row);
+              NameValueTable properties = GetMetadataProperties(row);
               schemas.Add(new SchemaInfo(row.wf("BaseCatalogName"), row.wf("BaseSchemaName"), properties));
             }
           }
@@ -315,7 +315,7 @@ namespace FacebookConnector {
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ResultList<IParameterBag> rows = null;
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Catalog != null) {
           input.O("CatalogName", Catalog);
         }
@@ -384,7 +384,7 @@ namespace FacebookConnector {
             }
             indexCounts.k(indexName, count);
 
-            TokenRequest properties = new TokenRequest();
+            NameValueTable properties = new NameValueTable();
             // The stored count is passed as the column's position, so the first column of an index
             // gets 1 and the second gets 2.
             indexes.Add(new IndexInfo(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), Table, indexName, columnName, isUnique, isKey, indexType, "A", count, properties));
@@ -408,7 +408,7 @@ namespace FacebookConnector {
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         ResultList<IParameterBag> rows = null;
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Catalog != null) {
           input.O("CatalogName", Catalog);
         }
@@ -468,7 +468,7 @@ namespace FacebookConnector {
     public override SpParameterInfo[] GetProcedureParameters(string Catalog, string Schema, string ProcedureName) {
       string scriptName = "sys_spparams.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         // config is filled but not passed to the script call below.
         IParameterBag config = RowFactory.q();
 
@@ -573,10 +573,10 @@ namespace FacebookConnector {
         else{
           scriptUri = Strings.k(Connection.aM(), "sys_call.rsd");
         }
-        TokenRequest input;
+        NameValueTable input;
         // In this case the query's own parameters are not turned into script inputs.
         if (DataTypeConverter.y(Connection, Query)){
-          input = new TokenRequest();
+          input = new NameValueTable();
         }
         else{
           ParameterBuilder builder = new ParameterBuilder(Connection);
@@ -677,7 +677,7 @@ namespace FacebookConnector {
         string scriptName = "sys_disconnect.rsd";
         if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
           string scriptUri = Strings.k(Connection.aM(), scriptName);
-          TokenRequest input = new TokenRequest();
+          NameValueTable input = new NameValueTable();
           ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.NONE);
         }
       } catch (Exception ex) {
@@ -688,7 +688,7 @@ namespace FacebookConnector {
     /// <summary>
     /// Override that only delegates; it exists as an extension point.
     /// </summary>
-    protected override IResultSet ExecuteQueryCore(SQLQuery Query, QueryParameterCollection Parameters, int StreamBufferSize, string Script, TokenRequest Input) {
+    protected override IResultSet ExecuteQueryCore(SQLQuery Query, QueryParameterCollection Parameters, int StreamBufferSize, string Script, NameValueTable Input) {
       IResultSet result = base.ExecuteQueryCore(Query, Parameters, StreamBufferSize, Script, Input);
       return result;
     }
@@ -861,7 +861,7 @@ namespace FacebookConnector {
       string scriptName = "sys_tablecolumns.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Table != null) {
           input.O("TableName", Table);
         }
@@ -895,7 +895,7 @@ namespace FacebookConnector {
       string scriptName = "sys_tables.rsd";
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Catalog != null) {
           input.O("CatalogName", Catalog);
         }
@@ -922,7 +922,7 @@ namespace FacebookConnector {
 
         // Table names in ReplicationSkipGetDeleted are stored lower-cased so lookups through
         // Strings.vq match regardless of case.
-        TokenRequest skipGetDeleted = new TokenRequest();
+        NameValueTable skipGetDeleted = new NameValueTable();
         foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted, new string[0])) {
           skipGetDeleted.O(skipped.ToLower(), true);
         }
@@ -983,7 +983,7 @@ namespace FacebookConnector {
       }
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         string scriptUri = Strings.k(Connection.aM(), scriptName);
-        TokenRequest input = new TokenRequest();
+        NameValueTable input = new NameValueTable();
         if (Catalog != null) {
           input.O("CatalogName", Catalog);
         }
@@ -1007,7 +1007,7 @@ namespace FacebookConnector {
           }
         }
 
-        TokenRequest skipGetDeleted = new TokenRequest();
+        NameValueTable skipGetDeleted = new NameValueTable();
         foreach (string skipped in ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicationSkipGetDeleted, new string[0])) {
           skipGetDeleted.O(skipped.ToLower(), true);
         }
@@ -1054,7 +1054,7 @@ namespace FacebookConnector {
       }
 
       SqlCreateTableStatement statement = parser.GetCreateTable();
-      TokenRequest input = new TokenRequest();
+      NameValueTable input = new NameValueTable();
       input.O("table", statement.GetTableName());
       input.O("query", parser.GetOriginal());
       AddTableDefinition(input, statement.GetColumnDefinitions(), false);
@@ -1098,7 +1098,7 @@ namespace FacebookConnector {
       }
 
       SqlDropStatement statement = parser.GetDrop();
-      TokenRequest input = new TokenRequest();
+      NameValueTable input = new NameValueTable();
       input.O("table", statement.GetTableName());
       input.O("query", parser.GetOriginal());
 
@@ -1136,7 +1136,7 @@ namespace FacebookConnector {
         return null;
       }
       SqlAlterTableStatement statement = parser.GetAlterTable();
-      TokenRequest input = new TokenRequest();
+      NameValueTable input = new NameValueTable();
       input.O("table", statement.GetTableName());
       input.O("query", parser.GetOriginal());
       AlterTableAction action = statement.GetAlterTableAction();
@@ -1182,7 +1182,7 @@ namespace FacebookConnector {
     /// Sends parallel lists, where index i of every list describes column i. Nothing is sent when
     /// definitions is null.
     /// </summary>
-    private static void AddTableDefinition(TokenRequest Input, SqlCollection<SqlColumnDefinition> definitions, bool IgnoreDataTypes) {
+    private static void AddTableDefinition(NameValueTable Input, SqlCollection<SqlColumnDefinition> definitions, bool IgnoreDataTypes) {
       if (definitions != null) {
         ResultList<string> columnNames = new ResultList<string>();
         ResultList<string> dataTypes = new ResultList<string>();
@@ -1220,8 +1220,8 @@ namespace FacebookConnector {
     /// <summary>
     /// Copies only fields whose first value is non-null.
     /// </summary>
-    private static TokenRequest GetMetadataProperties(IParameterBag row) {
-      TokenRequest properties = new TokenRequest();
+    private static NameValueTable GetMetadataProperties(IParameterBag row) {
+      NameValueTable properties = new NameValueTable();
       foreach (string name in row.iZ()) {
         if(row.hJ(name, 0) != null) {
           properties.O(name, row.hJ(name, 0));
@@ -1314,7 +1314,7 @@ namespace FacebookConnector {
         // nothing to do: can't read existing file
       }
 
-      TokenRequest input = new TokenRequest();
+      NameValueTable input = new NameValueTable();
       string FileName = "FileName";
       input.O("TableName", Table);
       input.O(FileName, Strings.k(Connection.aM(), schemaFile));

@@ -740,7 +740,7 @@ namespace FacebookConnector {
 		}
 
 		private void RequestToken(int c) {
-			TokenRequest e = new TokenRequest();
+			NameValueTable e = new NameValueTable();
 			ResultList<IParameterBag> o = null;
 			this.Connection.SetConnectionProperty("_persist_token_timestamp", string.Concat(Clock.y()));
 			switch (c) {

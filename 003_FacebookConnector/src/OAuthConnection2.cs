@@ -669,7 +669,7 @@ namespace FacebookConnector {
 			// The stamp is set before the request runs, so the age GetTokenStatus derives from it
 			// counts from before the token was issued.
 			this.Connection.SetConnectionProperty("_persist_credentials_timestamp", string.Concat(Clock.y()));
-			v = ExecuteAndCollect( null, null, 0, h, new TokenRequest(), 0, AuthLevel.QUERY) ;
+			v = ExecuteAndCollect( null, null, 0, h, new NameValueTable(), 0, AuthLevel.QUERY) ;
 			if ( v.H()>0) {
 				// Only the first result is used; extra results are ignored.
 				ApplyTokenResult( v.RK(0) );	// just use the first one, should only be 1

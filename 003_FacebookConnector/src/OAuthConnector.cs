@@ -103,7 +103,7 @@ namespace FacebookConnector {
 
                 var client = new GraphApiClient(pLstInputs);
                 client.V(this);
-                client.F(oauthtokenstring, new TokenRequest(), "/json", true);
+                client.F(oauthtokenstring, new NameValueTable(), "/json", true);
                 // Reports a fixed 30-day lifetime (3600 * 24 * 30 = 2592000 seconds) rather than a
                 // value read from the exchange response.
                 requestContext.eB("ExpiresIn", "" + 3600 *24 * 30); // 30 days
@@ -111,7 +111,7 @@ namespace FacebookConnector {
             }
             // Runs after any extension, so if the original response has an expires key, that value
             // overwrites the 30-day ExpiresIn set above.
-            TokenRequest response = oauthUtils.rc();
+            NameValueTable response = oauthUtils.rc();
             if(response!=null && response.G()>0){
               KeyCursor cursor = response.y();
               while(cursor.wD()) {

@@ -120,8 +120,8 @@ namespace FacebookConnector {
     private string jsonRoot = "/json/data";
     private ResultList<string> entityPaths = new ResultList<string>();
     private ResultList<string> fieldNames = new ResultList<string>();
-    private TokenRequest nameMappings = new TokenRequest();
-    private TokenRequest extraMappings = new TokenRequest();
+    private NameValueTable nameMappings = new NameValueTable();
+    private NameValueTable extraMappings = new NameValueTable();
 		
     public void SetJsonRoot(string b) {
     	jsonRoot = b;
@@ -192,7 +192,7 @@ namespace FacebookConnector {
       	data.I (b.wn("AggregateFormat"));
       }
       
-      TokenRequest aggregatePaths = new TokenRequest();
+      NameValueTable aggregatePaths = new NameValueTable();
   		for(int v=0; v<b.iZ("RelativeAggregateXPaths");v++){
   			aggregatePaths.O(jsonRoot + "/" + b.ew("RelativeAggregateXPaths",v),b.ew("RelativeAggregateXPathName",v));
   		}
@@ -411,14 +411,14 @@ namespace FacebookConnector {
 	      }
 	      if ( aggregateResults ){
 	      	GraphApiClient data = new GraphApiClient(b);
-		    TokenRequest errorMappings = new TokenRequest();
+		    NameValueTable errorMappings = new NameValueTable();
 	      	errorMappings.O("/json/error/message","errormessage");
 	      	data.b(GraphApiClient.A);
 	      	if ( !Strings.vN(b.wn("AggregateFormat"))){
 	      		data.I (b.wn("AggregateFormat"));
 	      	}
 	      
-	      	TokenRequest aggregatePaths = new TokenRequest();
+	      	NameValueTable aggregatePaths = new NameValueTable();
 	      	for(int v=0; v<b.iZ("RelativeAggregateXPaths");v++){
 	      		aggregatePaths.O(resultRoot + "/" + b.ew("RelativeAggregateXPaths",v),b.ew("RelativeAggregateXPathName",v));
 	      	}

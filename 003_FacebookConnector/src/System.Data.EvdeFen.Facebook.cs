@@ -15,7 +15,7 @@ namespace FacebookConnector {
 
     private System.Boolean hasKeyPaths = false;
 
-    private TokenRequest keyPaths = null;
+    private NameValueTable keyPaths = null;
 
     protected internal System.Boolean isIndexed = false;
 
@@ -27,7 +27,7 @@ namespace FacebookConnector {
 
     private CountingMap<string, ValueList<string>> siblingLinks = null;
 
-    private TokenRequest pendingPaths = null;
+    private NameValueTable pendingPaths = null;
 
     private System.Boolean trackingPaths = false;
 
@@ -65,12 +65,12 @@ namespace FacebookConnector {
       linkToLastChild = f;
     }
     /// <summary> Sets the element map used for parent attribute linkage. </summary>
-    public override void ReadFlattened(TokenRequest f) {
+    public override void ReadFlattened(NameValueTable f) {
       base.ReadFlattened(f);
       if (HasPaths) {
         // Every mapped path starts as pending. Paths are removed as their values arrive, and
         // tracking turns off once none remain.
-        pendingPaths = new TokenRequest(Paths.G());
+        pendingPaths = new NameValueTable(Paths.G());
         KeyCursor q = Paths.y();
         while (q.wD()) {
           pendingPaths.O((System.String)q.wf(), "");
@@ -82,7 +82,7 @@ namespace FacebookConnector {
       }
     }
 
-    public override void EndAggregate(TokenRequest f) {
+    public override void EndAggregate(NameValueTable f) {
       // Key paths are built from the aggregate request. When no node is produced, the key-path
       // branches in the start and end handlers stay off.
       keyPaths = BuildNodeTable(f, PreserveWhitespace, false);
@@ -539,7 +539,7 @@ namespace FacebookConnector {
       return f;
     }
     /// <summary> Not available </summary>
-    public override void ReadFlattened(TokenRequest f) {
+    public override void ReadFlattened(NameValueTable f) {
       // This writer only pages buffered trees and does not support an element map request. Callers
       // must use one of the other stream modes.
       throw new FilterException("XmlStreamFlatten", "ElementMap is not available here.  Please use XmlStream, XmlStreamIndexed or XmlStreamAggregates");

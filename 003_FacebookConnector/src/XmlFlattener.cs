@@ -8,7 +8,7 @@ namespace FacebookConnector
 	/// </summary>
 	internal partial class XmlFlattener:XmlReaderBase, WriterBase
 	{
-		protected internal TokenRequest Paths;
+		protected internal NameValueTable Paths;
 		protected internal bool IsAggregating;
 		protected internal ObjectList Leaves;
 		protected internal ObjectList Wildcards;
@@ -28,9 +28,9 @@ namespace FacebookConnector
 		protected internal bool HasPaths;
 		protected internal bool WildcardsEnabled;
 		protected internal bool HasAttributePaths;
-		protected internal TokenRequest AttributePaths;
-		protected internal TokenRequest ResolvedPaths;
-		protected internal TokenRequest EmittedPaths;
+		protected internal NameValueTable AttributePaths;
+		protected internal NameValueTable ResolvedPaths;
+		protected internal NameValueTable EmittedPaths;
 		protected internal bool PendingRepeat;
 		protected internal System.String CachedText;
 		protected internal bool PageProviderReady;
@@ -125,12 +125,12 @@ namespace FacebookConnector
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamFlatten for flattening functionality.");
 		}
-		public virtual void  ReadFlattened(TokenRequest paths)
+		public virtual void  ReadFlattened(NameValueTable paths)
 		{
 			PrepareFlatten(paths, true);
 		}
 		
-		protected internal void  PrepareFlatten(TokenRequest paths, bool dropZeroIndex)
+		protected internal void  PrepareFlatten(NameValueTable paths, bool dropZeroIndex)
 		{
 			
 			Paths = BuildNodeTable(paths, PreserveWhitespace, dropZeroIndex);
@@ -154,7 +154,7 @@ namespace FacebookConnector
 							HasAttributePaths = true;
 							if (AttributePaths == null)
 							{
-								AttributePaths = new TokenRequest();
+								AttributePaths = new NameValueTable();
 							}
 							AttributePaths.O(path.Substring(0, (System.Math.Min(path.Length, slash + attribute)) - 0), "");
 						}
@@ -168,7 +168,7 @@ namespace FacebookConnector
 			throw new FilterException("XmlStream", "Use XmlStreamAggregate for aggregate functionality.");
 		}
 		
-		public virtual void  EndAggregate(TokenRequest paths)
+		public virtual void  EndAggregate(NameValueTable paths)
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamAggregate for aggregate functionality.");
 		}

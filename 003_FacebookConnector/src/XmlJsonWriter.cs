@@ -3,15 +3,15 @@ using System;
 namespace FacebookConnector {
   // Translates hierarchical element events into flat rows of named values.
   internal partial class XmlJsonWriter : WriterBase {
-    private TokenRequest aliasMap;
-    private TokenRequest renameMap;
+    private NameValueTable aliasMap;
+    private NameValueTable renameMap;
     protected internal SqlParserCache<string, ValueList<string>> PendingArrayValues;
     private ObjectList arrayPaths;
     private ObjectList nestedArrayPaths;
     private ObjectList wildcardPaths;
-    private TokenRequest concatMap;
+    private NameValueTable concatMap;
     private string concatSeparator;
-    private TokenRequest nestedSerializeMap;
+    private NameValueTable nestedSerializeMap;
     private int nestedFormat;
     private bool attributeMode;
     private bool autoNaming;
@@ -27,7 +27,7 @@ namespace FacebookConnector {
     private bool keepRowsWithoutArrays;
     private bool leafOnly;
     private bool keepFirstValue;
-    protected internal TokenRequest NameIndexes;
+    protected internal NameValueTable NameIndexes;
     protected internal ObjectList2 RootLevels;
     protected internal ObjectList2 CompletedRows;
     protected internal ObjectList2 CurrentRow;
@@ -41,7 +41,7 @@ namespace FacebookConnector {
     protected internal int[] PathLengths;
     protected internal int[] SecondaryPathLengths;
     private int depth;
-    private TokenRequest concatExclusions;
+    private NameValueTable concatExclusions;
     protected internal string CurrentPrefix;
     private string concatPath;
     protected internal string ArrayOwnerPath;
@@ -58,13 +58,13 @@ namespace FacebookConnector {
     private XmlEmitter secondaryEmitter;
     private TextBuilder nestedPath;
     protected internal ValueList<int> ArrayPathStarts;
-    protected internal ResultList<TokenRequest> LevelNameCounts;
+    protected internal ResultList<NameValueTable> LevelNameCounts;
     protected internal int NestingLevel;
     protected internal int ItemCount;
     protected internal int OccurrenceIndex;
     protected internal bool PrefixEnabled;
     private string arrayElementName;
-    private TokenRequest parentPaths;
+    private NameValueTable parentPaths;
     private bool nestedArraysEnabled;
     private bool wildcardEnabled;
     private bool aliasEnabled;
@@ -73,7 +73,7 @@ namespace FacebookConnector {
     private bool concatEnabled;
     private bool attributePredicatesEnabled;
     private bool arrayValuesApplied;
-    private TokenRequest columnIndexes;
+    private NameValueTable columnIndexes;
     protected internal IRequestContext NodeBuilder;
     internal DirectoryWrapper PathIndex;
     protected internal NodeSink OutputSink;
@@ -97,7 +97,7 @@ namespace FacebookConnector {
     /// serialization, concatenation, then the raw name. If two names map to the same column, the
     /// first one enumerated keeps it.
     /// </summary>
-    private TokenRequest BuildColumnIndexes() {
+    private NameValueTable BuildColumnIndexes() {
       KeyCursor cursor = NameIndexes.y();
       while (cursor.wD()) {
         string name = (string)cursor.wf();
@@ -186,7 +186,7 @@ namespace FacebookConnector {
         RootLevels.RemoveAt(total);
       }
       ApplyPendingValues();
-      TokenRequest indexes = BuildColumnIndexes();
+      NameValueTable indexes = BuildColumnIndexes();
       if (buffered) {
         BufferedNodes = new ResultList<IParameterBag>();
       }
@@ -266,7 +266,7 @@ namespace FacebookConnector {
       NestingLevel++;
       int levels = LevelNameCounts.H();
       if (levels < NestingLevel) {
-        LevelNameCounts.Add(new TokenRequest());
+        LevelNameCounts.Add(new NameValueTable());
       } else if (NestingLevel < levels) {
         for (int level = NestingLevel; level < levels; level++) {
           LevelNameCounts.RK(level).Clear();
@@ -282,7 +282,7 @@ namespace FacebookConnector {
           name = CurrentPrefix + ":" + name;
         }
         int seen = 0;
-        TokenRequest counts = LevelNameCounts.RK(NestingLevel - 1);
+        NameValueTable counts = LevelNameCounts.RK(NestingLevel - 1);
         if (counts.ContainsKey(name)) {
           seen = (int)counts.M(name);
           seen++;
@@ -793,7 +793,7 @@ namespace FacebookConnector {
     /// Outside an array the value is queued under its mapped name and null is returned; inside, the
     /// key itself is returned as the column path.
     /// </summary>
-    private string ResolveMapped(TokenRequest map, string key) {
+    private string ResolveMapped(NameValueTable map, string key) {
       if (!InArrayContext) {
         string name = (string)map.M(key);
         if (!PendingArrayValues.ContainsKey(name)) {

@@ -206,16 +206,16 @@ namespace FacebookConnector
 			}
 			return result;
 		}
-		public TokenRequest BuildNodeTable(TokenRequest paths, bool lowerCase, bool dropZeroIndex)
+		public NameValueTable BuildNodeTable(NameValueTable paths, bool lowerCase, bool dropZeroIndex)
 		{
 			int size, index;
-			TokenRequest table;
+			NameValueTable table;
 			KeyCursor cursor;
 			System.String key, value, path;
-			TokenRequest result;
+			NameValueTable result;
 			if (paths == null)
 			{
-				result = new TokenRequest(1);
+				result = new NameValueTable(1);
 			}
 			else
 			{
@@ -232,7 +232,7 @@ namespace FacebookConnector
 					}
 					index++;
 				}
-				table = new TokenRequest(size);
+				table = new NameValueTable(size);
 				cursor = paths.y();
 				while (cursor.wD())
 				{

@@ -17,7 +17,7 @@ namespace FacebookConnector
 		protected internal SqlParserCache<string, string> PathMap;
 		protected internal System.String ParentPath;
 		private bool attributesReady;
-		public override void  ReadFlattened(TokenRequest paths)
+		public override void  ReadFlattened(NameValueTable paths)
 		{
 			PrepareFlatten(paths, false);
 			if (HasPaths)

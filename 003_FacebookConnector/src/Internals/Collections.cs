@@ -183,18 +183,18 @@ namespace FacebookConnector
 	/// <summary>
 	/// A map of names to values without regard to case: O puts, G gives the count.
 	/// </summary>
-	internal class TokenRequest : Dictionary<string, object>
+	internal class NameValueTable : Dictionary<string, object>
 	{
-		public TokenRequest() : base(StringComparer.OrdinalIgnoreCase)
+		public NameValueTable() : base(StringComparer.OrdinalIgnoreCase)
 		{
 		}
 
-		public TokenRequest(int capacity) : base(capacity, StringComparer.OrdinalIgnoreCase)
+		public NameValueTable(int capacity) : base(capacity, StringComparer.OrdinalIgnoreCase)
 		{
 		}
 
 		/// <summary>The pairs as a map.</summary>
-		public static implicit operator System.Collections.Hashtable(TokenRequest request)
+		public static implicit operator System.Collections.Hashtable(NameValueTable request)
 		{
 			return request == null ? null : new System.Collections.Hashtable(request, StringComparer.OrdinalIgnoreCase);
 		}

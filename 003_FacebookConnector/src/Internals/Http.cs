@@ -51,7 +51,7 @@ namespace FacebookConnector
 	{
 		private readonly HttpRequest request;
 		private byte[] body;
-		private TokenRequest headers = new TokenRequest();
+		private NameValueTable headers = new NameValueTable();
 		private HttpWebResponse response;
 		private IMediaCallback handler;
 		internal int StatusCode;
@@ -78,7 +78,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The answer's headers by name.</summary>
-		public TokenRequest s()
+		public NameValueTable s()
 		{
 			return headers;
 		}
@@ -159,7 +159,7 @@ namespace FacebookConnector
 				}
 			}
 			StatusCode = (int)response.StatusCode;
-			headers = new TokenRequest();
+			headers = new NameValueTable();
 			foreach (string name in response.Headers.AllKeys)
 			{
 				headers.O(name.ToLowerInvariant(), response.Headers[name]);
@@ -206,8 +206,8 @@ namespace FacebookConnector
 		private IOAuthProvider owner;
 		private int mode = A;
 		private string aggregateFormat = "JSON";
-		private TokenRequest aggregatePaths = new TokenRequest();
-		private TokenRequest extraMappings = new TokenRequest();
+		private NameValueTable aggregatePaths = new NameValueTable();
+		private NameValueTable extraMappings = new NameValueTable();
 		private ResultList<string> fieldPaths = new ResultList<string>();
 		private bool flattenArrays;
 
@@ -231,12 +231,12 @@ namespace FacebookConnector
 			aggregateFormat = format;
 		}
 
-		public void q(TokenRequest paths)
+		public void q(NameValueTable paths)
 		{
 			aggregatePaths = paths;
 		}
 
-		public void d(TokenRequest mappings)
+		public void d(NameValueTable mappings)
 		{
 			extraMappings = mappings;
 		}
@@ -252,7 +252,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Reads the entities at the entity paths (the first is the root of the rows).</summary>
-		public void y(string json, TokenRequest nameMappings, ResultList<string> entityPaths, bool raiseErrors)
+		public void y(string json, NameValueTable nameMappings, ResultList<string> entityPaths, bool raiseErrors)
 		{
 			object document = Parse(json);
 			if (raiseErrors)
@@ -283,14 +283,14 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Reads the one entity at the root path (the answer of a post).</summary>
-		public void F(string json, TokenRequest nameMappings, string root, bool raiseErrors)
+		public void F(string json, NameValueTable nameMappings, string root, bool raiseErrors)
 		{
 			ResultList<string> paths = new ResultList<string>();
 			paths.Add(root);
 			y(json, nameMappings, paths, raiseErrors);
 		}
 
-		private void EmitRow(object document, object entity, TokenRequest nameMappings)
+		private void EmitRow(object document, object entity, NameValueTable nameMappings)
 		{
 			IParameterBag row = context.iX();
 			IDictionary fields = entity as IDictionary;

@@ -50,7 +50,7 @@ namespace FacebookConnector
 		/// <summary>The name of the element last started.</summary>
 		protected internal string Key;
 		/// <summary>The element map (path to column name), loaded (akh).</summary>
-		protected internal TokenRequest ajz = new TokenRequest();
+		protected internal NameValueTable ajz = new NameValueTable();
 		protected internal bool akh;
 		/// <summary>The repeat paths: where rows are.</summary>
 		protected internal ItemList<string> aka = new ItemList<string>();
@@ -84,9 +84,9 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Loads element paths (path to column name) into the map.</summary>
-		public virtual void LoadTokens(TokenRequest e)
+		public virtual void LoadTokens(NameValueTable e)
 		{
-			ajz = new TokenRequest();
+			ajz = new NameValueTable();
 			foreach (KeyValuePair<string, object> entry in e) ajz.O(V.d(entry.Key), entry.Value);
 			akh = ajz.G() > 0;
 		}
@@ -473,12 +473,12 @@ namespace FacebookConnector
 			}
 		}
 
-		private readonly Queue<KeyValuePair<ArrayList, TokenRequest>> done = new Queue<KeyValuePair<ArrayList, TokenRequest>>();
+		private readonly Queue<KeyValuePair<ArrayList, NameValueTable>> done = new Queue<KeyValuePair<ArrayList, NameValueTable>>();
 		private readonly CountingMap<string, string> paths = new CountingMap<string, string>();
 		private ArrayList values;
-		private TokenRequest names;
+		private NameValueTable names;
 		private ArrayList currentValues = new ArrayList();
-		private TokenRequest currentNames = new TokenRequest();
+		private NameValueTable currentNames = new NameValueTable();
 		private string path = "";
 		private bool open;
 
@@ -490,7 +490,7 @@ namespace FacebookConnector
 		{
 			path = rowPath;
 			values = new ArrayList();
-			names = new TokenRequest();
+			names = new NameValueTable();
 			open = true;
 		}
 
@@ -498,7 +498,7 @@ namespace FacebookConnector
 		{
 			if (!open) return;
 			open = false;
-			done.Enqueue(new KeyValuePair<ArrayList, TokenRequest>(values, names));
+			done.Enqueue(new KeyValuePair<ArrayList, NameValueTable>(values, names));
 		}
 
 		public void M(string e, string column, string value)
@@ -537,14 +537,14 @@ namespace FacebookConnector
 		public bool q()
 		{
 			if (done.Count == 0) return false;
-			KeyValuePair<ArrayList, TokenRequest> row = done.Dequeue();
+			KeyValuePair<ArrayList, NameValueTable> row = done.Dequeue();
 			currentValues = row.Key;
 			currentNames = row.Value;
 			return true;
 		}
 
 		public ArrayList C() { return currentValues; }
-		public TokenRequest y() { return currentNames; }
+		public NameValueTable y() { return currentNames; }
 	}
 
 	/// <summary>
@@ -673,7 +673,7 @@ namespace FacebookConnector
 			pending.Add(row, values);
 		}
 
-		public static void wX(this IParameterBag row, TokenRequest names)
+		public static void wX(this IParameterBag row, NameValueTable names)
 		{
 			IList values;
 			if (!pending.TryGetValue(row, out values)) return;

@@ -377,10 +377,10 @@ namespace FacebookConnector
 	/// </summary>
 	internal sealed class RowSourceOptions
 	{
-		private readonly TokenRequest map;
+		private readonly NameValueTable map;
 		private readonly ObjectList2 values;
 
-		public RowSourceOptions(bool ignoreCase, TokenRequest map, ObjectList2 values, ObjectList2 extra)
+		public RowSourceOptions(bool ignoreCase, NameValueTable map, ObjectList2 values, ObjectList2 extra)
 		{
 			this.map = map;
 			this.values = values;

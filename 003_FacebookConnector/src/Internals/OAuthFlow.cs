@@ -12,7 +12,7 @@ namespace FacebookConnector
 	/// </summary>
 	internal sealed class OAuthRequest
 	{
-		private readonly TokenRequest parameters = new TokenRequest();
+		private readonly NameValueTable parameters = new NameValueTable();
 		internal string ClientId, ClientSecret, Callback, AuthorizationUrl, TokenUrl, Version, SuccessMessage, FailureMessage, Response, AccessToken;
 
 		public static OAuthRequest yx(IRequestContext context)
@@ -30,7 +30,7 @@ namespace FacebookConnector
 		public void Fu(string message) { SuccessMessage = message; }
 		public void Fn(string message) { FailureMessage = message; }
 		public void C(string callback) { Callback = callback; }
-		public TokenRequest rc() { return parameters; }
+		public NameValueTable rc() { return parameters; }
 		public string rk() { return Response; }
 		public string rr() { return AccessToken; }
 		public string S() { return ClientId; }

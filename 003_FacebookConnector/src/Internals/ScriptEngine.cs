@@ -208,9 +208,9 @@ namespace FacebookConnector
 			this.connection = connection;
 		}
 
-		public TokenRequest C(SQLQuery query, QueryParameterCollection parameters)
+		public NameValueTable C(SQLQuery query, QueryParameterCollection parameters)
 		{
-			TokenRequest input = new TokenRequest();
+			NameValueTable input = new NameValueTable();
 			if (parameters != null)
 			{
 				foreach (QueryParameter p in parameters)
@@ -234,9 +234,9 @@ namespace FacebookConnector
 		private readonly object target;
 		private readonly int commandType;
 		private readonly AuthLevel level;
-		private readonly TokenRequest headers;
+		private readonly NameValueTable headers;
 
-		public QueryRequest(SQLQuery query, QueryParameterCollection arguments, int depth, object target, int commandType, AuthLevel level, TokenRequest headers)
+		public QueryRequest(SQLQuery query, QueryParameterCollection arguments, int depth, object target, int commandType, AuthLevel level, NameValueTable headers)
 		{
 			this.query = query;
 			this.arguments = arguments;
@@ -247,7 +247,7 @@ namespace FacebookConnector
 			this.headers = headers;
 		}
 
-		public static QueryRequest d(string path, TokenRequest headers)
+		public static QueryRequest d(string path, NameValueTable headers)
 		{
 			return new QueryRequest(null, null, 0, path, 0, AuthLevel.ALL, headers);
 		}
@@ -255,7 +255,7 @@ namespace FacebookConnector
 		public SQLQuery u() { return query; }
 		public QueryParameterCollection A() { return arguments; }
 		public object W() { return target; }
-		public TokenRequest y() { return headers; }
+		public NameValueTable y() { return headers; }
 		public int E() { return depth; }
 		public int G() { return commandType; }
 		public AuthLevel Level() { return level; }
@@ -637,9 +637,9 @@ namespace FacebookConnector
 		protected readonly ExecutionSession session;
 		protected readonly IRequestContext context;
 		protected readonly object target;
-		protected readonly TokenRequest headers;
+		protected readonly NameValueTable headers;
 
-		public SyncDataRequest(ExecutionSession session, IRequestContext context, object target, TokenRequest headers)
+		public SyncDataRequest(ExecutionSession session, IRequestContext context, object target, NameValueTable headers)
 		{
 			this.session = session;
 			this.context = context;
@@ -665,14 +665,14 @@ namespace FacebookConnector
 
 	internal class LegacyHttpRequest : SyncDataRequest
 	{
-		public LegacyHttpRequest(ExecutionSession session, IRequestContext context, object target, TokenRequest headers, RequestOptions options) : base(session, context, target, headers)
+		public LegacyHttpRequest(ExecutionSession session, IRequestContext context, object target, NameValueTable headers, RequestOptions options) : base(session, context, target, headers)
 		{
 		}
 	}
 
 	internal class HttpRequest2 : SyncDataRequest
 	{
-		public HttpRequest2(ExecutionSession session, IRequestContext context, object target, TokenRequest headers, SQLQuery query, RequestOptions options) : base(session, context, target, headers)
+		public HttpRequest2(ExecutionSession session, IRequestContext context, object target, NameValueTable headers, SQLQuery query, RequestOptions options) : base(session, context, target, headers)
 		{
 		}
 	}
@@ -746,11 +746,11 @@ namespace FacebookConnector
 		protected readonly SQLQuery query;
 		protected readonly QueryParameterCollection arguments;
 		protected readonly object target;
-		protected readonly TokenRequest headers;
+		protected readonly NameValueTable headers;
 		private ResultList<IParameterBag> rows;
 		private string nextPage;
 
-		public PagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers)
+		public PagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers)
 		{
 			this.owner = owner;
 			this.connection = connection;
@@ -773,7 +773,7 @@ namespace FacebookConnector
 			string next = null;
 			do
 			{
-				TokenRequest input = new TokenRequest();
+				NameValueTable input = new NameValueTable();
 				if (headers != null)
 				{
 					foreach (KeyValuePair<string, object> pair in headers)
@@ -823,21 +823,21 @@ namespace FacebookConnector
 
 	internal sealed class ServerPagedReader : PagedReader
 	{
-		public ServerPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers) : base(owner, connection, context, query, arguments, target, headers)
+		public ServerPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
 
 	internal sealed class ClientPagedReader : PagedReader
 	{
-		public ClientPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers) : base(owner, connection, context, query, arguments, target, headers)
+		public ClientPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
 
 	internal sealed class ParallelReader : PagedReader
 	{
-		public ParallelReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, int depth, object target, TokenRequest headers, int commandType) : base(owner, connection, context, query, arguments, target, headers)
+		public ParallelReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, int depth, object target, NameValueTable headers, int commandType) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
@@ -875,9 +875,9 @@ namespace FacebookConnector
 		private readonly int depth;
 		private readonly int commandType;
 		private readonly string requestKey;
-		private readonly TokenRequest headers;
+		private readonly NameValueTable headers;
 
-		public SlicedQueryReader(QueryExecutorBase owner, SQLQuery[] slices, QueryParameterCollection arguments, int depth, int commandType, string requestKey, TokenRequest headers)
+		public SlicedQueryReader(QueryExecutorBase owner, SQLQuery[] slices, QueryParameterCollection arguments, int depth, int commandType, string requestKey, NameValueTable headers)
 		{
 			this.owner = owner;
 			this.slices = slices;
