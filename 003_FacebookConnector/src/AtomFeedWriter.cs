@@ -4,7 +4,7 @@ namespace FacebookConnector
 {
   internal sealed class AtomFeedWriter : ResponseWriterBase , IResponseWriter
   {
-    private SqlBuilder buffer = new SqlBuilder();
+    private StringAppender buffer = new StringAppender();
     private bool started = false;
     private EntityMetadata metadata = null;
     private string title = "";

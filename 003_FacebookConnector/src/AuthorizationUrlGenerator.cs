@@ -5,7 +5,7 @@ namespace FacebookConnector {
 	internal class AuthorizationUrlGenerator : IOperation {
 		public string GetDescription() { return GetInputDescription(); }
 		public string GetInputDescription() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info desc='Generate user authorization url.'>");
 			sb.Fg("<input name='Scope' desc='The specific permissions request from the user.'/>");
 			sb.Fg("<input name='Auth_Type' desc='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.'/>");

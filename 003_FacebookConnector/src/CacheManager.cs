@@ -377,10 +377,10 @@ internal class CacheManager
 	/// example p1 and p2, and null values appear as NULL.
 	/// </summary>
 	private string BuildMonitorString(string fullQuery, ColumnList<CacheParameter> parameters) {
-		SqlBuilder	builder			= new SqlBuilder();
+		StringAppender	builder			= new StringAppender();
 		builder.Fg(MessageFormat.N("Executing cache query: [{0}] ", new object[] { fullQuery }));
 		if ((parameters != null) && (parameters.i() > 0)) {
-			SqlBuilder arguments	= new SqlBuilder();
+			StringAppender arguments	= new StringAppender();
 			bool first				= true;
 
 			for (int i = 1; i <= parameters.i(); i++)
@@ -472,8 +472,8 @@ internal class CacheManager
 	private void CreateNewCacheTable(string cachename, TableSchema schema)
 	{
 		OpenConnection();
-		SqlBuilder commandBuilder	= new SqlBuilder();
-		SqlBuilder colBuilder		= new SqlBuilder();
+		StringAppender commandBuilder	= new StringAppender();
+		StringAppender colBuilder		= new StringAppender();
 		commandBuilder.Fg("CREATE TABLE ").Fg(m_connectionProps.L(cachename)).Fg(" (");
 		bool first					= true;
 		try
@@ -917,7 +917,7 @@ internal class CacheManager
 			if (TableExists(tableName)) {
 				ExecuteUpdate("DROP TABLE " + m_connectionProps.L(tableName), parameters);
 			}
-			SqlBuilder queryBuilder         = new SqlBuilder(MessageFormat.N("CREATE TABLE ", new object[0]));
+			StringAppender queryBuilder         = new StringAppender(MessageFormat.N("CREATE TABLE ", new object[0]));
 			queryBuilder.Fg(m_connectionProps.L(tableName)).Fg(" (");
 			// Steps by two: fieldNames[i] is the column name and fieldNames[i + 1] its SQL type.
 			for (int i = 0; i < fieldNames.Length; i += 2) {

@@ -4,7 +4,7 @@ namespace FacebookConnector
 {
   internal class EntryWriterBase : ResponseWriterBase, IResponseWriter
   {
-    protected internal SqlBuilder Output = new SqlBuilder();
+    protected internal StringAppender Output = new StringAppender();
     private bool headerWritten = false;
     private bool entryCaptured = false;
     private bool multipleEntries = false;
@@ -17,9 +17,9 @@ namespace FacebookConnector
     private EntityMetadata metadata = null;
     private string method = null;
     protected internal CaseInsensitiveMap SelectedProperties = new CaseInsensitiveMap ();
-    private SqlBuilder entryBuffer = new SqlBuilder();
-    private SqlBuilder entryAttributes = new SqlBuilder();
-    protected internal SqlBuilder KeyBuffer = new SqlBuilder();
+    private StringAppender entryBuffer = new StringAppender();
+    private StringAppender entryAttributes = new StringAppender();
+    protected internal StringAppender KeyBuffer = new StringAppender();
     internal string KeyValue = "";
 
     protected internal sealed class PropertyMapping

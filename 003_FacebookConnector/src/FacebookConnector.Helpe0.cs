@@ -53,7 +53,7 @@ namespace FacebookConnector {
 			this.SendWithAccessToken(request, URL);
 		}
 		public override string GetEndpoint() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info                    desc='Posts a message to the wall of an object.'>");
 			sb.Fg(FacebookRequestBase.CommonInputs);
 			sb.Fg("<input name='Target'             desc='The id or username of the object the status update is being posted to. Possible id's include an event, group, or user.' required='true'/>");

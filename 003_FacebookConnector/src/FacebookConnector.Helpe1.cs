@@ -28,7 +28,7 @@ namespace FacebookConnector {
 		}
 
 		public override string GetGraphEndpoint() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info                    desc='Performs a generic search on a given type.'>");
 			sb.Fg("<input name='Type'           desc='The type of object to search. Possible values include: events, groups, pages, places, posts, users.' required='true' values='events,groups,pages,places,posts,users' default='posts' />");
 			sb.Fg(FacebookRequestBase.CommonInputs);

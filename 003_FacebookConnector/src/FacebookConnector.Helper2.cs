@@ -7,7 +7,7 @@ namespace FacebookConnector {
 	/// </summary>
 	internal class InsightSearch : JsonDataRequest, IOperation {
 		public string GetInputDescription() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info                    desc='Performs a generic search on a given type.'>");
 			sb.Fg(FacebookRequestBase.CommonInputs);
 			sb.Fg("<input name='URL'            desc='Setting a URL will cause the search to ignore all other inputs. A search will be performed exclusively with the passed URL. For example, a url returned as nextpage or prevpage could be used here.' />");
@@ -91,7 +91,7 @@ namespace FacebookConnector {
 		/// the trimmed length negative.
 		/// </summary>
 		string BuildQueryString(CaseInsensitiveMap parameters) {
-			var builder = new SqlBuilder();
+			var builder = new StringAppender();
 			var keys = parameters.C();
 			while (keys.Fu()) {
 				var key = (string)keys.Fm();

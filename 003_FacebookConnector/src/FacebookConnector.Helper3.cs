@@ -90,7 +90,7 @@ namespace FacebookConnector {
 		}
 
 		public string GetInputDescription() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info                    desc='Performs a generic search on a given type.'>");
 			sb.Fg("<input name='URL'            desc='Setting a URL will cause the search to ignore all other inputs. A search will be performed exclusively with the passed URL. For example, a url returned as nextpage or prevpage could be used here.' />");
 			sb.Fg("<input name='RelationType'   desc='The type of relationships to return. For instance: accounts, activities, albums, books, checkins, comments, conversations, events, feed, friends, games, groups, inbox, insights, interests, likes, links, locations, messages, movies, music, notes, notifications, outbox, permissions, photos, posts, statuses, tagged, tags, television, videos, videouploads' required='true' />");

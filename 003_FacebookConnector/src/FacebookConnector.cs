@@ -10,7 +10,7 @@ namespace FacebookConnector
 	class DeleteOperation : RecordPager, IOperation, IRowSink {
 
 		public string Describe() {
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 
 			info.Fg("<mirorel:info                     desc='Performs a Facebook delete.'>");
 			info.Fg("<input name='Id'      desc='The ID of the entity to delete from Facebook.' />");
@@ -253,7 +253,7 @@ namespace FacebookConnector
 			String toret;
 
 			if (StringOps.V(name, "FBStartUpdatedTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendStartUpdatedTime(group.Query.q().afg, value, group.Resolvers);
@@ -261,7 +261,7 @@ namespace FacebookConnector
 
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBEndUpdatedTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendEndUpdatedTime(group.Query.q().afg, value, group.Resolvers);
@@ -269,7 +269,7 @@ namespace FacebookConnector
 
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBStartCreatedTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendStartCreatedTime(group.Query.q().afg, value, group.Resolvers);
@@ -277,14 +277,14 @@ namespace FacebookConnector
 
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBEndCreatedTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendEndCreatedTime(group.Query.q().afg, value, group.Resolvers);
 				}
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBStartEventTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendStartEventTime(group.Query.q().afg, value, group.Resolvers);
@@ -292,7 +292,7 @@ namespace FacebookConnector
 
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBEndEventTime")) {
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendEndEventTime(group.Query.q().afg, value, group.Resolvers);
@@ -301,7 +301,7 @@ namespace FacebookConnector
 				toret = value.ToString();
 			} else if (StringOps.V(name, "FBSelect")) {
 				ColumnList<ColumnInfo> columns = group.Records;
-				SqlBuilder value = new SqlBuilder();
+				StringAppender value = new StringAppender();
 
 				bool redo = true;
 
@@ -356,7 +356,7 @@ namespace FacebookConnector
 				toret = toret1;
 
 			} else if (name.Equals("FBReportFilter")) {
-				SqlBuilder filters = new SqlBuilder();
+				StringAppender filters = new StringAppender();
 
 				if ((group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendReportFilter(group.Query.q().afg, group.Records, filters, group.Resolvers);
@@ -381,7 +381,7 @@ namespace FacebookConnector
 		/// Builds the field list from the "other:selectname" metadata; a name such as "a-b" becomes
 		/// field "a" with subfield "b", and subfields sharing a field are grouped as "a{b,c}".
 		/// </summary>
-		private static void AppendSelectFields(SqlBuilder output, ColumnList<global::ColumnInfo> selected, ColumnList<ColumnInfo> columns) {
+		private static void AppendSelectFields(StringAppender output, ColumnList<global::ColumnInfo> selected, ColumnList<ColumnInfo> columns) {
 			CaseInsensitiveMap fields = new CaseInsensitiveMap();
 			bool selectAll = false;
 
@@ -536,7 +536,7 @@ namespace FacebookConnector
 			return found;
 		}
 
-		private static void AppendStartUpdatedTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendStartUpdatedTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 
 			// Only the first matching value is kept: once the builder holds text, the remaining
 			// nodes are not searched.
@@ -577,7 +577,7 @@ namespace FacebookConnector
 			}
 		}
 
-		private static void AppendEndUpdatedTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendEndUpdatedTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 			// Unlike the other extractors, the empty-output check guards only the tree branch, so
 			// a leaf can append after a value is already present.
 			if (node is ColumnTree) {
@@ -615,7 +615,7 @@ namespace FacebookConnector
 			}
 		}
 
-		private static void AppendStartCreatedTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendStartCreatedTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 
 			if (output.D() == 0) {
 				if (node is ColumnTree) {
@@ -651,7 +651,7 @@ namespace FacebookConnector
 			}
 		}
 
-		private static void AppendEndCreatedTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendEndCreatedTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 			if (output.D() == 0) {
 				if (node is ColumnTree) {
 					ColumnTree tree = (ColumnTree) node;
@@ -686,7 +686,7 @@ namespace FacebookConnector
 			}
 		}
 
-		private static void AppendStartEventTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendStartEventTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 			if (output.D() == 0) {
 				if (node is ColumnTree) {
 					ColumnTree tree = (ColumnTree) node;
@@ -721,7 +721,7 @@ namespace FacebookConnector
 			}
 		}
 
-		private static void AppendEndEventTime(ColumnSource2 node, SqlBuilder output, ColumnList<ParamSpec> parameters) {
+		private static void AppendEndEventTime(ColumnSource2 node, StringAppender output, ColumnList<ParamSpec> parameters) {
 			if (output.D() == 0) {
 				if (node is ColumnTree) {
 					ColumnTree tree = (ColumnTree) node;
@@ -755,7 +755,7 @@ namespace FacebookConnector
 		}
 
 		// Recursively evaluate the where-clause.
-		private static void AppendReportFilter(ColumnSource2 node, ColumnList<ColumnInfo> columns, SqlBuilder filters, ColumnList<ParamSpec> parameters) {
+		private static void AppendReportFilter(ColumnSource2 node, ColumnList<ColumnInfo> columns, StringAppender filters, ColumnList<ParamSpec> parameters) {
 			if (node is ColumnTree) {
 				ColumnTree tree = (ColumnTree) node;
 
@@ -961,7 +961,7 @@ namespace FacebookConnector
 		internal static byte[] TokenBytes;
 
 		public string Describe() {
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 
 			info.Fg("<mirorel:info                     desc='Gets the OAuthToken from Facebook.'>");
 			info.Fg("<input name='AuthMode'        description='The authentication mode to use. Select App for getting authentication tokens via a Windows forms app. Select Web for getting authentication tokens via a Web app.' />");
@@ -1023,7 +1023,7 @@ namespace FacebookConnector
 		internal static char[] Delimiters;
 
 		public string Describe() {
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 
 			info.Fg("<mirorel:info    desc='Gets an AuthURL from Facebook. You will request the auth token from this URL.'>");
 			info.Fg("<input name='CallbackUrl' description='The URL the user will be redirected to after authorizing your application. This value must match the Site URL and App Domain in the Facebook app settings.'/>");

@@ -670,7 +670,7 @@ namespace FacebookConnector {
 
 				flag = requestHeaders == null || !(requestHeaders.b() > 0);
 				if (!flag) {
-					SqlBuilder headers = new SqlBuilder();
+					StringAppender headers = new StringAppender();
 					KeyEnumerator keys = requestHeaders.C();
 					while (keys.Fu()) {
 						String name = (String)keys.Fm();
@@ -876,7 +876,7 @@ namespace FacebookConnector {
 						logArgs[0] = this.request.R();
 						logArgs[1] = this.request.mq("BytesTransferred");
 						responseLog.D(level, format, logArgs);
-						SqlBuilder entry = new SqlBuilder();
+						StringAppender entry = new StringAppender();
 						flag = StringHelper.Df(connectionId);
 						if (!flag) {
 							entry.Fg("[Connection: ").Fg(connectionId).Fg("]\t");
@@ -1315,7 +1315,7 @@ namespace FacebookConnector {
 		/// Generates the actual multipart form post request that will be used to submit the POST.
 		/// </summary>
 		private String BuildMultipartBody(CaseInsensitiveMap parameters) {
-			SqlBuilder body = new SqlBuilder();
+			StringAppender body = new StringAppender();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {
 				String name = (String)keys.Fm();
@@ -1366,7 +1366,7 @@ namespace FacebookConnector {
 		/// This method assumes the data has already been URLEncoded.
 		/// </summary>
 		private static String BuildQueryString(CaseInsensitiveMap parameters) {
-			SqlBuilder query = new SqlBuilder();
+			StringAppender query = new StringAppender();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {
 				String name = (String)keys.Fm();

@@ -446,7 +446,7 @@ namespace FacebookConnector
 			}
 			
 			if (this.headers != null && this.headers.b() > 0) {
-				SqlBuilder headerText = new SqlBuilder();
+				StringAppender headerText = new StringAppender();
 				KeyEnumerator keys = this.headers.C();
 				while (keys.Fu()) {
 					string key = (string) keys.Fm();
@@ -717,7 +717,7 @@ namespace FacebookConnector
 				if (!StringHelper.Df(this.requestTag)) {
 					LogManager.D(this.requestTag).D(2, "[Response] {0}", httpClient.R());
 	
-					SqlBuilder log = new SqlBuilder();
+					StringAppender log = new StringAppender();
 					log.Fg(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
 					log.Fg("[Request]\r\n[HTTP Headers]\r\n");
 					log.Fg("HTTP Auth Scheme: ").Fg(httpClient.V());
@@ -793,7 +793,7 @@ namespace FacebookConnector
 
 		public override string ResponseText() {
 			int code = this.responseCode;
-			SqlBuilder status = new SqlBuilder();
+			StringAppender status = new StringAppender();
 			// Formats a status line such as "HTTP/1.1 200 OK" from the values captured by OnStart,
 			// OnStatus or OnError.
 			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
@@ -802,7 +802,7 @@ namespace FacebookConnector
 
 		public override string ResponseUrl() {
 			int code = this.responseCode;
-			SqlBuilder status = new SqlBuilder();
+			StringAppender status = new StringAppender();
 			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
 			return status.ToString();
 		}
@@ -840,7 +840,7 @@ namespace FacebookConnector
 		/// boundary is created on first use.
 		/// </summary>
 		private string BuildFormData(CaseInsensitiveMap parameterCollection) {
-			SqlBuilder retVal = new SqlBuilder();
+			StringAppender retVal = new StringAppender();
 
 			KeyEnumerator keys = parameterCollection.C();
 			while(keys.Fu()) {

@@ -8,7 +8,7 @@ namespace FacebookConnector{
 	/// </summary>
 	internal class InsertOperation: RecordPager, IOperation, IRowSink{
  		public string GetInfo(){
-			SqlBuilder t=new SqlBuilder();
+			StringAppender t=new StringAppender();
 			t.Fg("<mirorel:info                     desc='Performas a FacebookOps operation.'>");
 			t.Fg("<input name='*'               desc='There may be many inputs specified for many different column names.' />");
 			t.Fg("<output name='id'             desc='Id of the returned entity.' />");

@@ -7,7 +7,7 @@ namespace FacebookConnector
 	{
 		public string GetInfoDescription()
 		{
-			SqlBuilder stringBuilder = new SqlBuilder();
+			StringAppender stringBuilder = new StringAppender();
 			stringBuilder.Fg("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
 			stringBuilder.Fg("<input name='InsightName'     desc='The name of the insight to create a table for.' />");
 			stringBuilder.Fg("<input name='Target'          desc='The default target for this insight.' />");
@@ -135,7 +135,7 @@ namespace FacebookConnector
 					break;
 				}
 			}
-			SqlBuilder stringBuilder = new SqlBuilder();
+			StringAppender stringBuilder = new StringAppender();
 			stringBuilder.Fg("");
 			stringBuilder.Fg("  <mirorel:info title=\"" + insightName + "\" description=\"" + description + ".\">\r\n\r\n");
 			stringBuilder.Fg("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");

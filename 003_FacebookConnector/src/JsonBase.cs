@@ -42,19 +42,19 @@ namespace FacebookConnector {
 		private int batchSize = -1;
 		protected internal ColumnList<ColumnInfo> PendingNodes = new ColumnList<ColumnInfo>();
 		protected internal ColumnList<ColumnInfo> SavedNodes = new ColumnList<ColumnInfo>();
-		protected internal SqlBuilder ValueBuffer = new SqlBuilder();
+		protected internal StringAppender ValueBuffer = new StringAppender();
 		protected internal bool LastValueNull = true;
-		protected internal SqlBuilder CurrentPathBuffer = new SqlBuilder(1024);
-		protected internal SqlBuilder ElementPathBuffer = new SqlBuilder(1024);
-		protected internal SqlBuilder ArrayPathBuffer = new SqlBuilder(1024);
+		protected internal StringAppender CurrentPathBuffer = new StringAppender(1024);
+		protected internal StringAppender ElementPathBuffer = new StringAppender(1024);
+		protected internal StringAppender ArrayPathBuffer = new StringAppender(1024);
 		protected internal ItemList<int> PathLengthStack = new ItemList<int>();
 		protected internal ItemList<int> ElementLengthStack = new ItemList<int>();
 		protected internal ItemList<int> ArrayLengthStack = new ItemList<int>();
 		protected internal bool IsInsideArray = false;
 		protected internal bool HasArrayRoot = false;
-		internal ConnectionDictionary<string, SqlBuilder> PendingValueBuffers = new ConnectionDictionary<string, SqlBuilder>();
-		internal ConnectionDictionary<string, SqlBuilder> PendingElementBuffers = new ConnectionDictionary<string, SqlBuilder>();
-		internal ConnectionDictionary<string, SqlBuilder> PendingArrayBuffers = new ConnectionDictionary<string, SqlBuilder>();
+		internal ConnectionDictionary<string, StringAppender> PendingValueBuffers = new ConnectionDictionary<string, StringAppender>();
+		internal ConnectionDictionary<string, StringAppender> PendingElementBuffers = new ConnectionDictionary<string, StringAppender>();
+		internal ConnectionDictionary<string, StringAppender> PendingArrayBuffers = new ConnectionDictionary<string, StringAppender>();
 		private bool isAggregating = false;
 		private int aggregateStartDepth = 0;
 		private string previousContainer = "~";
@@ -65,8 +65,8 @@ namespace FacebookConnector {
 		private int relativeDepth = -1;
 		private string rootToken = "";
 		private int limitDepth = -1;
-		internal SqlBuilder IndexBuffer = new SqlBuilder();
-		internal SqlBuilder DeferredPathBuffer = new SqlBuilder();
+		internal StringAppender IndexBuffer = new StringAppender();
+		internal StringAppender DeferredPathBuffer = new StringAppender();
 		public JsonBase(ActionContext context) {
 			if (context == null) {
 				throw new DateException("JsonBase", "The context must be specified for JsonBase to create items.");
@@ -169,8 +169,8 @@ namespace FacebookConnector {
 			if (path.Length <= 0) {
 				return "";
 			}
-			SqlBuilder result = new SqlBuilder();
-			SqlBuilder index = new SqlBuilder();
+			StringAppender result = new StringAppender();
+			StringAppender index = new StringAppender();
 			bool inIndex = false;
 			for (int i = 0; i < path.Length; i++) {
 				char ch = path[i];
@@ -672,19 +672,19 @@ namespace FacebookConnector {
 						if (PendingArrayBuffers.ContainsKey(column)) {
 							PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingArrayBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else if (IsInsideArray) {
 						if (PendingElementBuffers.ContainsKey(column)) {
 							PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingElementBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else {
 						if (PendingValueBuffers.ContainsKey(column)) {
 							PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingValueBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					}
 				}
@@ -745,7 +745,7 @@ namespace FacebookConnector {
 										if (PendingArrayBuffers.ContainsKey(column)) {
 											PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingArrayBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								} else if (IsInsideArray) {
@@ -753,7 +753,7 @@ namespace FacebookConnector {
 										if (PendingElementBuffers.ContainsKey(column)) {
 											PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingElementBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								} else {
@@ -761,7 +761,7 @@ namespace FacebookConnector {
 										if (PendingValueBuffers.ContainsKey(column)) {
 											PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingValueBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								}

@@ -8,7 +8,7 @@ namespace FacebookConnector
     private static string Indent2 = Indent + Indent;
     private static string Indent3 = Indent2 + Indent;
 
-    private SqlBuilder buffer = new SqlBuilder();
+    private StringAppender buffer = new StringAppender();
 
     private bool started = false;
     private EntityMetadata metadata = null;

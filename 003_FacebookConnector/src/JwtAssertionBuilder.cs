@@ -33,7 +33,7 @@ namespace FacebookConnector {
         }
 		
         private string BuildHeader() {
-            SqlBuilder builder = new SqlBuilder();
+            StringAppender builder = new StringAppender();
 
             this.OpenObject(builder);
             this.AppendField(builder, "typ", "JWT");
@@ -46,7 +46,7 @@ namespace FacebookConnector {
         }
 		
         private string BuildClaims() {
-            SqlBuilder builder = new SqlBuilder();
+            StringAppender builder = new StringAppender();
 
             this.OpenObject(builder);
 
@@ -79,11 +79,11 @@ namespace FacebookConnector {
             return claims;
         }
 
-        private void OpenObject(SqlBuilder builder) {
+        private void OpenObject(StringAppender builder) {
             builder.Fg("{");
         }
         
-        private void AppendField(SqlBuilder builder, string name, object value) {
+        private void AppendField(StringAppender builder, string name, object value) {
 
             if (value == null || (value is string && StringHelper.Df(value.ToString()))) { // skip empty values
                 return;
@@ -104,7 +104,7 @@ namespace FacebookConnector {
             builder.Fg(",");
         }
         
-        private string CloseObject(SqlBuilder builder) {
+        private string CloseObject(StringAppender builder) {
             if (StringOps.D(builder, builder.D() - 1).Equals(",")) {
                 builder.V(builder.D() - 1, builder.D());
             }

@@ -10,7 +10,7 @@ namespace FacebookConnector
 		protected internal string SourceTable;
 		protected internal string CacheTable;
 		protected internal string MinFunction;
-		protected internal SqlBuilder SelectList;
+		protected internal StringAppender SelectList;
 		protected internal CacheQuery Request;
 		internal CacheReplicator(ProviderConnection provider, CacheQuery request)
 		{
@@ -73,7 +73,7 @@ namespace FacebookConnector
 			MinFunction = OperationRegistry.ProviderSettings.k("ReplicationMinFunction", null);
 			// The window length defaults to 180 when ReplicateInterval is not set.
 			IntervalMinutes = StringHelper.i(Provider.GetProperty("ReplicateInterval"), 180);
-			SelectList = new SqlBuilder();
+			SelectList = new StringAppender();
 			int columnLimit = Connection.GetOptions().r();
 			bool quoteColumns = Connection.GetOptions().p();
 			// Columns are listed one by one when quoting is off or a column limit is set.
@@ -178,8 +178,8 @@ namespace FacebookConnector
 			System.Data.IDataReader reader = null;
 			int count = 0;
 			// Log query info.
-			SqlBuilder log;
-			log = new SqlBuilder();
+			StringAppender log;
+			log = new StringAppender();
 			long start;
 			start = TimeProvider.W();
 			try
@@ -243,8 +243,8 @@ namespace FacebookConnector
 			System.Data.IDataReader reader = null;
 			FacebookDate lastModified = null;
 			// Log query info.
-			SqlBuilder log;
-			log = new SqlBuilder();
+			StringAppender log;
+			log = new StringAppender();
 			long start;
 			start = TimeProvider.W();
 			try
@@ -460,7 +460,7 @@ namespace FacebookConnector
 			{
 				batches.Add("");
 			}
-			SqlBuilder batch = new SqlBuilder();
+			StringAppender batch = new StringAppender();
 			for (int index = 0; index < columns.i(); index++)
 			{
 				if (batch.D() > 0)
@@ -482,7 +482,7 @@ namespace FacebookConnector
 			}
 			foreach (string batchColumns in batches)
 			{
-				SelectList = new SqlBuilder();
+				SelectList = new StringAppender();
 				SelectList.Fg(keys);
 				SelectList.Fg(batchColumns);
 				// Each batch issues its own CACHE SELECT over the same window, and only the last
@@ -686,8 +686,8 @@ namespace FacebookConnector
 				result = new NonQueryResult(total);
 				Provider.SetCurrentRequest(result);
 				FacebookDate finished = FacebookDate.W();
-				SqlBuilder log;
-				log = new SqlBuilder();
+				StringAppender log;
+				log = new StringAppender();
 				log.Fg("Executed query: [" + this.Request.S() + "].");
 				log.Fg(" Success: ");
 				log.Fg(deleted + " rows deleted ");
@@ -722,8 +722,8 @@ namespace FacebookConnector
 		{
 			System.Data.IDataReader reader = null;
 			// Log query info.
-			SqlBuilder log;
-			log = new SqlBuilder();
+			StringAppender log;
+			log = new StringAppender();
 			long start;
 			start = TimeProvider.W();
 			DatabaseProvider dialect = Connection.GetConnection().ky();
@@ -786,8 +786,8 @@ namespace FacebookConnector
 		{
 			System.Data.IDataReader reader = null;
 			// Log query info.
-			SqlBuilder log;
-			log = new SqlBuilder();
+			StringAppender log;
+			log = new StringAppender();
 			long start;
 			start = TimeProvider.W();
 			DatabaseProvider dialect = dialectOf();

@@ -67,7 +67,7 @@ namespace FacebookConnector {
 
         protected internal string BuildQueryString(CaseInsensitiveMap parameters) {
 
-            SqlBuilder builder = new SqlBuilder();
+            StringAppender builder = new StringAppender();
 
             KeyEnumerator keys = parameters.C();
 

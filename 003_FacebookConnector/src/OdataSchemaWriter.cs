@@ -10,7 +10,7 @@ namespace FacebookConnector
         }
         public void WriteError(ExecutionContext context, DateException error)
         {
-            this.builder = new SqlBuilder();
+            this.builder = new StringAppender();
             this.builder.Fg("mirorel:ecode::" + error.L()).Fg(",");
             this.builder.Fg("mirorel:emessage::" + error.k());
             this.WriteResponse(context);
@@ -68,7 +68,7 @@ namespace FacebookConnector
             this.builder.Fg("          </LobSystemInstance>");
             this.builder.Fg("        </LobSystemInstances>");
             this.builder.Fg("        <Entities>");
-            SqlBuilder entityWriter = this.builder;
+            StringAppender entityWriter = this.builder;
             string[] parts = new string[7];
             parts[0] = "          <Entity Name=\"";
             parts[1] = entityName;
@@ -140,7 +140,7 @@ namespace FacebookConnector
             this.builder.Fg("                </FilterDescriptors>");
             this.builder.Fg("                <Parameters>");
             this.builder.Fg("                  <Parameter Name=\"@" + limitName + "\" Direction=\"In\">");
-            SqlBuilder limitWriter = this.builder;
+            StringAppender limitWriter = this.builder;
             string[] parts = new string[5];
             parts[0] = "                    <TypeDescriptor Name=\"";
             parts[1] = limitName;
@@ -158,7 +158,7 @@ namespace FacebookConnector
             this.builder.Fg("                    </TypeDescriptor>");
             this.builder.Fg("                  </Parameter>");
             this.builder.Fg("                  <Parameter Name=\"@" + collectionName + "\" Direction=\"Return\">");
-            SqlBuilder collectionWriter = this.builder;
+            StringAppender collectionWriter = this.builder;
             parts = new string[5];
             parts[0] = "                    <TypeDescriptor Name=\"";
             parts[1] = collectionName;
@@ -167,7 +167,7 @@ namespace FacebookConnector
             parts[4] = "\" TypeName=\"Microsoft.BusinessData.Runtime.IDynamicTypeEnumerator\"  IsCollection=\"true\">";
             collectionWriter.Fg(string.Concat(parts));
             this.builder.Fg("                      <TypeDescriptors>");
-            SqlBuilder itemWriter = this.builder;
+            StringAppender itemWriter = this.builder;
             parts = new string[5];
             parts[0] = "                        <TypeDescriptor Name=\"";
             parts[1] = this.tableName;
@@ -184,7 +184,7 @@ namespace FacebookConnector
             this.builder.Fg("                  </Parameter>");
             this.builder.Fg("                </Parameters>");
             this.builder.Fg("                <MethodInstances>");
-            SqlBuilder instanceWriter = this.builder;
+            StringAppender instanceWriter = this.builder;
             parts = new string[7];
             parts[0] = "                  <MethodInstance Name=\"ReadAll";
             parts[1] = this.tableName;
@@ -210,7 +210,7 @@ namespace FacebookConnector
         {
             this.builder.Fg("              <Method Name=\"Delete").Fg(this.tableName).Fg("\"  DefaultDisplayName=\"Delete ").Fg(this.tableName).Fg("\" IsStatic=\"false\">");
             this.builder.Fg("                <Properties>");
-            SqlBuilder urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
+            StringAppender urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
             string[] parts = new string[5];
             parts[0] = "(";
             parts[1] = keyColumn;
@@ -229,7 +229,7 @@ namespace FacebookConnector
             this.builder.Fg("                </AccessControlList>");
             this.builder.Fg("                <Parameters>");
             this.builder.Fg("                  <Parameter Name=\"@" + keyColumn + "\" Direction=\"In\">");
-            SqlBuilder keyWriter = this.builder;
+            StringAppender keyWriter = this.builder;
             parts = new string[7];
             parts[0] = "                    <TypeDescriptor Name=\"";
             parts[1] = keyColumn;
@@ -266,7 +266,7 @@ namespace FacebookConnector
             string fieldAttribute = "UpdaterField";
             this.builder.Fg("              <Method Name=\"Update").Fg(this.tableName).Fg("\"  DefaultDisplayName=\"Update ").Fg(this.tableName).Fg("\" IsStatic=\"false\">");
             this.builder.Fg("                <Properties>");
-            SqlBuilder urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
+            StringAppender urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
             string[] parts = new string[5];
             parts[0] = "(";
             parts[1] = keyColumn;
@@ -304,7 +304,7 @@ namespace FacebookConnector
         {
             this.builder.Fg("              <Method Name=\"ReadSpecific").Fg(this.tableName).Fg("\"  DefaultDisplayName=\"Read Specific ").Fg(this.tableName).Fg("\" IsStatic=\"false\">");
             this.builder.Fg("                <Properties>");
-            SqlBuilder urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
+            StringAppender urlWriter = this.builder.Fg("                  <Property Name=\"ODataEntityUrl\" Type=\"System.String\">/").Fg(this.tableName);
             string[] parts = new string[5];
             parts[0] = "(";
             parts[1] = keyColumn;
@@ -323,7 +323,7 @@ namespace FacebookConnector
             this.builder.Fg("                </AccessControlList>");
             this.builder.Fg("                <Parameters>");
             this.builder.Fg("                  <Parameter Name=\"@" + keyColumn + "\" Direction=\"In\">");
-            SqlBuilder keyWriter = this.builder;
+            StringAppender keyWriter = this.builder;
             parts = new string[7];
             parts[0] = "                    <TypeDescriptor Name=\"";
             parts[1] = keyColumn;
@@ -335,7 +335,7 @@ namespace FacebookConnector
             keyWriter.Fg(string.Concat(parts));
             this.builder.Fg("                  </Parameter>");
             this.builder.Fg("                  <Parameter Name=\"@" + this.tableName + "\" Direction=\"Return\">");
-            SqlBuilder returnWriter = this.builder;
+            StringAppender returnWriter = this.builder;
             parts = new string[5];
             parts[0] = "                    <TypeDescriptor Name=\"";
             parts[1] = this.tableName;
@@ -350,7 +350,7 @@ namespace FacebookConnector
             this.builder.Fg("                  </Parameter>");
             this.builder.Fg("                </Parameters>");
             this.builder.Fg("                <MethodInstances>");
-            SqlBuilder instanceWriter = this.builder;
+            StringAppender instanceWriter = this.builder;
             parts = new string[7];
             parts[0] = "                  <MethodInstance Name=\"ReadSpecific";
             parts[1] = this.tableName;
@@ -490,7 +490,7 @@ namespace FacebookConnector
                     context.aqn.Bv(content);
                     context.aqn.FY();
                 }
-                this.builder = new SqlBuilder();
+                this.builder = new StringAppender();
             }
             catch (System.Exception ex)
             {
@@ -541,7 +541,7 @@ namespace FacebookConnector
             result = dataType;
             return result;
         }
-        private SqlBuilder builder = new SqlBuilder();
+        private StringAppender builder = new StringAppender();
         private string keyColumn = "";
         private string tableName = "";
     }

@@ -1415,8 +1415,8 @@ namespace FacebookConnector {
       if (!IsReplicationLogEnabled() || replicationLog == null) {
         return;
       }
-      SqlBuilder columns = new SqlBuilder();
-      SqlBuilder values = new SqlBuilder();
+      StringAppender columns = new StringAppender();
+      StringAppender values = new StringAppender();
       System.Data.DataTable schema = command.F();
       for (int index = 0; index < schema.Rows.Count; index++) {
         if (index > 0) {
@@ -1924,7 +1924,7 @@ namespace FacebookConnector {
     /// Builds a sorted connection string from the connection properties.
     /// </summary>
     internal string BuildConnectionString(bool forCacheKey, bool masked) {
-      SqlBuilder builder = new SqlBuilder();
+      StringAppender builder = new StringAppender();
       ElementList keys = new ElementList();
       KeyEnumerator enumerator = properties.i();
       while (enumerator.Fu()) {
@@ -1994,7 +1994,7 @@ namespace FacebookConnector {
     /// </summary>
     public ColumnList<ColumnInfo> LoadTableSchema(ObjectKind kind, string pattern, bool standardRows, bool logResult, bool showHidden, int sources) {
       lock (syncRoot) {
-        SqlBuilder log = new SqlBuilder();
+        StringAppender log = new StringAppender();
         log.Fg(MessageFormat.N("Executed table schema query: Table Pattern: [{0}], ", new object[] { pattern }));
         long timeStart = TimeProvider.W();
         bool hasPattern = !StringHelper.Df(pattern);
@@ -2416,7 +2416,7 @@ namespace FacebookConnector {
       object tableLock = GetTableLock(tableName);
       int loglevel = 1;
       lock (tableLock) {
-        SqlBuilder log = new SqlBuilder();
+        StringAppender log = new StringAppender();
         log.Fg(MessageFormat.N("Executed column schema query: [{0}].", new object[] { tableName }));
         long timeStart = TimeProvider.W();
         ColumnList<ColumnInfo> results = null;
@@ -2631,7 +2631,7 @@ namespace FacebookConnector {
     }
 
     private void RunDisconnectScript() {
-      SqlBuilder log = new SqlBuilder();
+      StringAppender log = new StringAppender();
       log.Fg("Executed sys_disconnect: ");
       long timeStart = TimeProvider.W();
       string script = "sys_disconnect.rsd";
@@ -2823,7 +2823,7 @@ namespace FacebookConnector {
     /// Opens the connection and logs the result.
     /// </summary>
     public void LogConnectionOpened() {
-      SqlBuilder log = new SqlBuilder();
+      StringAppender log = new StringAppender();
       try {
         this.OpenConnection();
       } catch (Exception) {
@@ -3160,7 +3160,7 @@ namespace FacebookConnector {
       }
       pendingPage = page;
       QueryHandler = pendingPage.aea;
-      SqlBuilder log = new SqlBuilder();
+      StringAppender log = new StringAppender();
       ColumnList<ColumnInfo> rows = null;
       try {
         int queryResult = 0;
@@ -3672,7 +3672,7 @@ namespace FacebookConnector {
     }
 
     public void LogPageResults(int mode, int count) {
-      SqlBuilder log = new SqlBuilder();
+      StringAppender log = new StringAppender();
       CacheQuery command = QueryHandler.GetCommand();
       rowsReturned += count;
       if (pendingPage != null || count < rowsReturned) {

@@ -3,7 +3,7 @@ using System.Security.Cryptography.X509Certificates;
 using FacebookConnector;
 namespace FacebookConnector{internal class RetrieveInsightsOperation: RecordPager, IOperation, IRowSink{
  public string GetInfo(){
- SqlBuilder y=new SqlBuilder();
+ StringAppender y=new StringAppender();
  y.Fg("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
  y.Fg("<input name='*'               desc='Inputs may vary for various operations.' />");
  y.Fg("<input name='ID'        desc='An Id representing insight to retrieve.' />");

@@ -6,7 +6,7 @@ namespace FacebookConnector
   {
     private bool started = false;
 
-    protected internal SqlBuilder Output = new SqlBuilder();
+    protected internal StringAppender Output = new StringAppender();
     public ByteStream ResponseStream = null;
 
     private static string Indent = "  ";
@@ -169,7 +169,7 @@ namespace FacebookConnector
           stream.FY();
         }
 
-        Output = new SqlBuilder();
+        Output = new StringAppender();
       }
       catch (System.Exception ex)
       {

@@ -49,7 +49,7 @@ namespace FacebookConnector {
 		}
 
 		public override String GetEndpoint() {
-			SqlBuilder oFDoc = new SqlBuilder();
+			StringAppender oFDoc = new StringAppender();
 
 			oFDoc.Fg("<mirorel:info                    desc='Posts a message to the wall of an object.'>");
 			oFDoc.Fg(FacebookRequestBase.CommonInputs);

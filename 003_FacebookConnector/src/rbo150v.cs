@@ -6,7 +6,7 @@ namespace FacebookConnector
 	{
 		public string GetOperationInfo()
 		{
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 			info.Fg("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
 			info.Fg("<input name='operationname'   desc='The name of the FacebookOps operation being performed.' required='true' />");
 			info.Fg("<input name='*'               desc='Inputs may vary for various operations.' />");
@@ -1038,7 +1038,7 @@ namespace FacebookConnector
 		
 		public string GetOperationInfo()
 		{
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 			info.Fg("<mirorel:info                     desc='Tests the connection to Facebook.'>");
 			info.Fg("<input name='*'               desc='No input should be necessary.' />");
 			info.Fg("<output name='*'              desc='No output should be necessary.' />");
@@ -1072,7 +1072,7 @@ namespace FacebookConnector
 		}
 		public string GetOperationInfo()
 		{
-			SqlBuilder info = new SqlBuilder();
+			StringAppender info = new StringAppender();
 			info.Fg("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
 			info.Fg("<input name='*'               desc='There may be many inputs specified for many different column names.' />");
 			info.Fg("<output name='id'             desc='Id of the returned entity.' />");

@@ -193,33 +193,33 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A text builder: Fg appends, X sets the length.</summary>
-	internal sealed class SqlBuilder
+	internal sealed class StringAppender
 	{
 		private readonly StringBuilder text;
 
-		public SqlBuilder()
+		public StringAppender()
 		{
 			text = new StringBuilder();
 		}
 
-		public SqlBuilder(int capacity)
+		public StringAppender(int capacity)
 		{
 			text = new StringBuilder(capacity);
 		}
 
-		public SqlBuilder(string value)
+		public StringAppender(string value)
 		{
 			text = new StringBuilder(value);
 		}
 
-		public SqlBuilder Fg(string value)
+		public StringAppender Fg(string value)
 		{
 			text.Append(value);
 			return this;
 		}
 
 		/// <summary>Appends a value's text (a number, a character, another builder).</summary>
-		public SqlBuilder Fg(object value)
+		public StringAppender Fg(object value)
 		{
 			text.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			return this;
@@ -393,7 +393,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The character at a place of a text builder, as a string (D).</summary>
-		public static string D(SqlBuilder text, int index)
+		public static string D(StringAppender text, int index)
 		{
 			return text.CharAt(index).ToString();
 		}
