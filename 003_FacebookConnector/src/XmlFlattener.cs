@@ -35,7 +35,7 @@ namespace FacebookConnector
 		protected internal System.String CachedText;
 		protected internal bool PageProviderReady;
 		protected internal IRequestContext Context;
-		protected internal DirectoryWrapper TextParser;
+		protected internal XmlParserWrapper TextParser;
 		protected internal OutputSink Sink;
 		protected internal System.String CurrentPath;
 		protected internal System.String RepeatSuffix;
@@ -44,7 +44,7 @@ namespace FacebookConnector
 		public static int DefaultOptions = WriteFlags.X;
 		public virtual void  InitializeWriter(ItemList<string> paths)
 		{
-			TextParser = new DirectoryWrapper(this);
+			TextParser = new XmlParserWrapper(this);
 			TextParser.SetRecursive(false);
 			TextParser.SetSecondFlag(false);
 			TextParser.Normalize("CacheContent=False");

@@ -75,7 +75,7 @@ namespace FacebookConnector {
     private bool arrayValuesApplied;
     private NameValueTable columnIndexes;
     protected internal IRequestContext NodeBuilder;
-    internal DirectoryWrapper PathIndex;
+    internal XmlParserWrapper PathIndex;
     protected internal NodeSink OutputSink;
     protected internal Exception writeError;
     internal ResultList<IParameterBag> BufferedNodes;

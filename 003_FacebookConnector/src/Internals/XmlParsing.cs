@@ -7,13 +7,13 @@ using System.Xml;
 namespace FacebookConnector
 {
 	/// <summary>
-	/// The events of the XML parser (DirectoryEngine) as its listeners take them: mi text, e and v
+	/// The events of the XML parser (XmlParserEngine) as its listeners take them: mi text, e and v
 	/// an element's start and end (namespace, qualified name, local name, empty element), tR a
 	/// section's text (CDATA), mw a comment, ma a processing instruction, mf whitespace outside the
 	/// text, mD the XML declaration, te a parse error (line, message), th an entity reference, tJ and
 	/// mB a namespace prefix coming into and going out of scope.
 	/// </summary>
-	internal interface IDirectoryListener
+	internal interface IXmlParserListener
 	{
 		void mi(string text);
 		void mw(string text);
@@ -30,12 +30,12 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A reader that takes the parser's events: the XML flattener and the XML-to-JSON writer.</summary>
-	internal interface WriterBase : IDirectoryListener
+	internal interface WriterBase : IXmlParserListener
 	{
 	}
 
 	/// <summary>What the parser's wrapper stands on.</summary>
-	internal class DirectoryBase
+	internal class XmlParserBase
 	{
 	}
 
@@ -48,10 +48,10 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A namespace in scope: its prefix (A) and URI (H).</summary>
-	internal sealed class DirectoryItem
+	internal sealed class XmlNamespaceItem
 	{
 		private readonly string prefix, uri;
-		public DirectoryItem(string prefix, string uri) { this.prefix = prefix; this.uri = uri; }
+		public XmlNamespaceItem(string prefix, string uri) { this.prefix = prefix; this.uri = uri; }
 		public string A() { return prefix; }
 		public string H() { return uri; }
 	}
@@ -68,10 +68,10 @@ namespace FacebookConnector
 	}
 
 	/// <summary>An open element: name (N), namespace (O), prefix (P), path (M).</summary>
-	internal sealed class DirectoryEntry
+	internal sealed class XmlElementItem
 	{
 		private readonly string name, namespaceUri, prefix, path;
-		public DirectoryEntry(string name, string namespaceUri, string prefix, string path) { this.name = name; this.namespaceUri = namespaceUri; this.prefix = prefix; this.path = path; }
+		public XmlElementItem(string name, string namespaceUri, string prefix, string path) { this.name = name; this.namespaceUri = namespaceUri; this.prefix = prefix; this.path = path; }
 		public string N() { return name; }
 		public string O() { return namespaceUri; }
 		public string P() { return prefix; }
@@ -79,7 +79,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The XML parser under DirectoryWrapper. T parses a text and hands each event to the wrapper
+	/// The XML parser under XmlParserWrapper. T parses a text and hands each event to the wrapper
 	/// (OnCreate text, OnTransfer and OnMove an element's start and end, ...), which passes it to its
 	/// listener; while an element starts, oE gives the namespaces in scope, oI its attributes and oG
 	/// the open elements. O takes a setting "name=value" (PreserveWhitespace keeps whitespace as
@@ -88,9 +88,9 @@ namespace FacebookConnector
 	/// coming into and going out of scope; bd and oz set and give the XPath q and bm start from.
 	/// oF forgets the document and the settings' state.
 	/// </summary>
-	internal sealed class DirectoryEngine : IDisposable
+	internal sealed class XmlParserEngine : IDisposable
 	{
-		private readonly DirectoryWrapper owner;
+		private readonly XmlParserWrapper owner;
 		private readonly object context;
 		private readonly Dictionary<string, string> settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		private readonly ArrayList namespaces = new ArrayList();
@@ -100,7 +100,7 @@ namespace FacebookConnector
 		private string xpath = "";
 		private XmlDocument document;
 
-		public DirectoryEngine(DirectoryWrapper owner, object context)
+		public XmlParserEngine(XmlParserWrapper owner, object context)
 		{
 			this.owner = owner;
 			this.context = context;
@@ -116,12 +116,12 @@ namespace FacebookConnector
 		public ArrayList oI() { return attributes; }
 		public ArrayList oG() { return elements; }
 
-		private DirectoryEntry Current { get { return elements.Count == 0 ? null : (DirectoryEntry)elements[elements.Count - 1]; } }
+		private XmlElementItem Current { get { return elements.Count == 0 ? null : (XmlElementItem)elements[elements.Count - 1]; } }
 
 		/// <summary>The current element's name, text under the XPath, its parent's path, namespace, prefix, local name.</summary>
 		public string FU() { return Current == null ? "" : Current.N(); }
 		public string Fo() { XmlNode node = Select(xpath); return node == null ? "" : node.InnerText; }
-		public string FI() { return elements.Count < 2 ? "" : ((DirectoryEntry)elements[elements.Count - 2]).M(); }
+		public string FI() { return elements.Count < 2 ? "" : ((XmlElementItem)elements[elements.Count - 2]).M(); }
 		public string FF() { return Current == null ? "" : Current.O(); }
 		public string oN() { return Current == null ? "" : Current.P(); }
 		public string Fl() { string name = FU(); int colon = name.IndexOf(':'); return colon < 0 ? name : name.Substring(colon + 1); }
@@ -199,7 +199,7 @@ namespace FacebookConnector
 							if (reader.Prefix == "xmlns" || reader.Name == "xmlns")
 							{
 								string declaredPrefix = reader.Prefix == "xmlns" ? reader.LocalName : "";
-								namespaces.Add(new DirectoryItem(declaredPrefix, reader.Value));
+								namespaces.Add(new XmlNamespaceItem(declaredPrefix, reader.Value));
 								declared.Add(declaredPrefix);
 								if (reportPrefixes) owner.OnAttach(declaredPrefix, reader.Value);
 								continue;
@@ -210,7 +210,7 @@ namespace FacebookConnector
 						reader.MoveToElement();
 					}
 					string parent = Current == null ? "" : Current.M();
-					elements.Add(new DirectoryEntry(name, uri, prefix, parent + "/" + name));
+					elements.Add(new XmlElementItem(name, uri, prefix, parent + "/" + name));
 					owner.OnTransfer(uri, name, local, empty);
 					if (empty) EndElement(uri, name, local, true, declared);
 					else scopes.Add(declared);
@@ -256,7 +256,7 @@ namespace FacebookConnector
 			{
 				for (int i = namespaces.Count - 1; i >= 0; i--)
 				{
-					if (((DirectoryItem)namespaces[i]).A() == prefix) { namespaces.RemoveAt(i); break; }
+					if (((XmlNamespaceItem)namespaces[i]).A() == prefix) { namespaces.RemoveAt(i); break; }
 				}
 				if (reportPrefixes) owner.OnCopy(prefix);
 			}
@@ -278,10 +278,10 @@ namespace FacebookConnector
 namespace FacebookConnector
 {
 	/// <summary>The attributes of the element that starts as the key path and flattening writers read them: u counts them, M gives a name, j a value.</summary>
-	internal static class DirectoryWrapperAttributes
+	internal static class XmlParserWrapperAttributes
 	{
-		public static int u(this DirectoryWrapper parser) { return parser.GetSecondCount(); }
-		public static string M(this DirectoryWrapper parser, int index) { return parser.GetSecondNameAt(index); }
-		public static string j(this DirectoryWrapper parser, int index) { return parser.GetSecondPathAt(index); }
+		public static int u(this XmlParserWrapper parser) { return parser.GetSecondCount(); }
+		public static string M(this XmlParserWrapper parser, int index) { return parser.GetSecondNameAt(index); }
+		public static string j(this XmlParserWrapper parser, int index) { return parser.GetSecondPathAt(index); }
 	}
 }

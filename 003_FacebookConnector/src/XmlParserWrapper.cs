@@ -5,32 +5,32 @@ using FacebookConnector;
 namespace FacebookConnector
 {
 	/// <summary>
-	/// Wraps a DirectoryEngine and exposes three item collections by index, converting engine
+	/// Wraps a XmlParserEngine and exposes three item collections by index, converting engine
 	/// failures in setters and actions to FileException.
 	/// </summary>
-	internal class DirectoryWrapper : DirectoryBase, System.IDisposable
+	internal class XmlParserWrapper : XmlParserBase, System.IDisposable
 	{
 		
-		public DirectoryWrapper() : this(null)
+		public XmlParserWrapper() : this(null)
 		{
 			
 		}
 		
-		public DirectoryWrapper(IDirectoryListener listener) : this(listener, null)
+		public XmlParserWrapper(IXmlParserListener listener) : this(listener, null)
 		{
 			
 		}
-		private DirectoryEngine engine = null;
-		private IDirectoryListener listener = null;
+		private XmlParserEngine engine = null;
+		private IXmlParserListener listener = null;
 		
-		public DirectoryWrapper(IDirectoryListener listener, object context) : base()
+		public XmlParserWrapper(IXmlParserListener listener, object context) : base()
 		{
 			this.listener = listener;
 			// The three flags default to true and the current path to empty; any EngineException
 			// during setup is swallowed and can leave engine null.
 			try
 			{
-				engine = new DirectoryEngine(this, context == null?this:context);
+				engine = new XmlParserEngine(this, context == null?this:context);
 				engine.bO(true);
 				engine.bW(true);
 				engine.bH(true);
@@ -68,7 +68,7 @@ namespace FacebookConnector
 		}
 		
 		/// <summary>
-		/// The first collection holds DirectoryItem objects; counts and items are fetched from the
+		/// The first collection holds XmlNamespaceItem objects; counts and items are fetched from the
 		/// engine on every call.
 		/// </summary>
 		public int GetFirstCount()
@@ -83,13 +83,13 @@ namespace FacebookConnector
 		/// </summary>
 		public string GetFirstNameAt(int index)
 		{
-			string value = ((DirectoryItem) engine.oE()[index]).A();
+			string value = ((XmlNamespaceItem) engine.oE()[index]).A();
 			return value;
 		}
 		
 		public string GetFirstValueAt(int index)
 		{
-			string value = ((DirectoryItem) engine.oE()[index]).H();
+			string value = ((XmlNamespaceItem) engine.oE()[index]).H();
 			return value;
 		}
 		
@@ -144,7 +144,7 @@ namespace FacebookConnector
 		}
 		
 		/// <summary>
-		/// The third collection holds DirectoryEntry objects, and every field, including size and
+		/// The third collection holds XmlElementItem objects, and every field, including size and
 		/// date, comes back as a string.
 		/// </summary>
 		public int GetThirdCount()
@@ -155,25 +155,25 @@ namespace FacebookConnector
 		
 		public string GetThirdNameAt(int index)
 		{
-			string value = ((DirectoryEntry) engine.oG()[index]).N();
+			string value = ((XmlElementItem) engine.oG()[index]).N();
 			return value;
 		}
 		
 		public string GetThirdOwnerAt(int index)
 		{
-			string value = ((DirectoryEntry) engine.oG()[index]).O();
+			string value = ((XmlElementItem) engine.oG()[index]).O();
 			return value;
 		}
 		
 		public string GetThirdSizeAt(int index)
 		{
-			string value = ((DirectoryEntry) engine.oG()[index]).P();
+			string value = ((XmlElementItem) engine.oG()[index]).P();
 			return value;
 		}
 		
 		public string GetThirdDateAt(int index)
 		{
-			string value = ((DirectoryEntry) engine.oG()[index]).M();
+			string value = ((XmlElementItem) engine.oG()[index]).M();
 			return value;
 		}
 		
