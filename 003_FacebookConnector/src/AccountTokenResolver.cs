@@ -3,7 +3,7 @@ using EvdeFen.Sql;
 
 namespace FacebookConnector
 {
-    internal class AccountTokenResolver : oH
+    internal class AccountTokenResolver : IClearableCache
     {
         private long cacheExpiry = 0;
         private CountingMap<string, string> tokensByUserName = new CountingMap<string, string>();
@@ -69,7 +69,7 @@ namespace FacebookConnector
             bool hasMore = true;
             while (hasMore)
             {
-                IParameterBag[] accounts = ((CommandRunner)(object)model).eK((IRequestHandler)new RelationSearch(), metadataFolderInfo);
+                IParameterBag[] accounts = ((CommandRunner)(object)model).eK(new RelationSearch(), metadataFolderInfo);
                 string nextPage = "";
                 for (int i = 0; i < accounts.Length; i++)
                 {

@@ -128,7 +128,7 @@ namespace FacebookConnector
 
         
         public ResultList<IParameterBag> ParseSchemaFile(String tableName, bool rsd) {
-            TokenRequest headers = new TokenRequest();
+            NameValueTable headers = new NameValueTable();
             // The "@info" header asks the script to return its info block rather than execute, and
             // the rows are collected through the options object.
             headers.O("@info", "1");
@@ -136,7 +136,7 @@ namespace FacebookConnector
             String path = GetSchemaPath(tableName, rsd);
             QueryRequest request = QueryRequest.d(path, headers);
             ExecutionSession executionSession = GetSession();
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
 
             ExecutionPlan plan = executionSession.G((String)request.W());
             // When no plan exists for the path, nothing runs and the rows come back from a fresh
@@ -348,7 +348,7 @@ namespace FacebookConnector
          * <param name="headers"> the request headers</param>
          * <returns> a ResultSet with information about the query and any response it might have</returns>
          */
-        protected virtual IResultSet ExecuteQueryCore(SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, String requestKey, TokenRequest headers)
+        protected virtual IResultSet ExecuteQueryCore(SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, String requestKey, NameValueTable headers)
         {
             int cmdType = 0;
             // Maps the statement to the request command type: 0 for calls and stored procedures
@@ -469,7 +469,7 @@ namespace FacebookConnector
                 rows = response.eX();
 
             }
-            catch ( of ) {
+            catch ( ResponseKeyNotFoundException ) {
 
                 if ( this.Connection.tp("ThrowsKeyNotFound", false)) {
                     throw;
@@ -660,7 +660,7 @@ namespace FacebookConnector
 
                 rows = response.eX();
             }
-            catch ( of ) {
+            catch ( ResponseKeyNotFoundException ) {
 
                 if ( Connection.tp("ThrowsKeyNotFound", false)) {
                     throw;
@@ -920,10 +920,10 @@ namespace FacebookConnector
             batchInfo.N(table, batchId, rows, affected);
 
         }
-        protected internal ResultList<IParameterBag> ExecuteAndCollect(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, Object target, TokenRequest headers, int commandType, AuthLevel level) {
+        protected internal ResultList<IParameterBag> ExecuteAndCollect(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, Object target, NameValueTable headers, int commandType, AuthLevel level) {
 
             
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
 
             QueryRequest request = new QueryRequest(query, queryArgs, depth, target, commandType, level, headers);
 
@@ -1052,14 +1052,14 @@ namespace FacebookConnector
             return -1;
         }
 
-        public virtual IDataRequest CreateDataRequest(IRequestContext context, Object retObj, TokenRequest headers)
+        public virtual IDataRequest CreateDataRequest(IRequestContext context, Object retObj, NameValueTable headers)
         {
             
             
             IDataRequest request = new SyncDataRequest(GetSession(), context, retObj, headers);
             return request;
         }
-        internal virtual IDataRequest CreateHttpRequest(IRequestContext context, Object retObj, EvdeFen.Sql.SQLQuery query, TokenRequest headers, RequestOptions options)
+        internal virtual IDataRequest CreateHttpRequest(IRequestContext context, Object retObj, EvdeFen.Sql.SQLQuery query, NameValueTable headers, RequestOptions options)
         {
             IDataRequest request;
             // With UseNewHttpApi set, a LegacyHttpRequest is created. Otherwise an HttpRequest2 is
@@ -1080,16 +1080,16 @@ namespace FacebookConnector
             // A server-paged reader uses a context without options. The client-paged path keeps
             // its own options object.
             if ( mode.S(this.Connection, query) == PagingMode.H ) {
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 return new ServerPagedReader(this, this.Connection, context, request.u(), request.A(), request.W(), request.y());
             }
 
-            RequestOptions2 options = new RequestOptions2();
+            RowCollectingOptions options = new RowCollectingOptions();
             IRequestContext pagedContext = GetSession().G(request, options);
             return new ClientPagedReader(this, this.Connection, pagedContext, request.u(), request.A(), request.W(), request.y());
         }
 
-        internal ResultSource CreateReader(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, int cmdType, String requestKey, TokenRequest headers) {
+        internal ResultSource CreateReader(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection queryArgs, int depth, int cmdType, String requestKey, NameValueTable headers) {
 
             QueryRequest request = new QueryRequest(query, queryArgs, depth, requestKey, cmdType, AuthLevel.LoaderForRowElement, headers);
 
@@ -1104,13 +1104,13 @@ namespace FacebookConnector
                     return CreatePagedReader(query, request);
                 }
                 PagedReader firstReader = CreatePagedReader(query, request);
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 PagedReader serverReader = new ServerPagedReader(this, this.Connection, context, request.u(), request.A(), request.W(), request.y());
                 return new CombinedReader(firstReader, serverReader);
             }
             else if (this.Connection.x(DbOptions.ParallelLevel, 0) > 0
                     && this.Connection.S("ParallelLevel", 0) > 1) {
-                IRequestContext context = GetSession().G(request, (RequestOptions2)null);
+                IRequestContext context = GetSession().G(request, (RowCollectingOptions)null);
                 return new ParallelReader(this, this.Connection, context, request.u(), request.A(), request.E(), request.W(), request.y(), request.G());
             }
 

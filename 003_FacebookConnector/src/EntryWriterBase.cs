@@ -4,7 +4,7 @@ namespace FacebookConnector
 {
   internal class EntryWriterBase : ResponseWriterBase, IResponseWriter
   {
-    protected internal SqlBuilder Output = new SqlBuilder();
+    protected internal StringAppender Output = new StringAppender();
     private bool headerWritten = false;
     private bool entryCaptured = false;
     private bool multipleEntries = false;
@@ -16,10 +16,10 @@ namespace FacebookConnector
     private bool formatAsEntry = false;
     private EntityMetadata metadata = null;
     private string method = null;
-    protected internal JsonParser SelectedProperties = new JsonParser ();
-    private SqlBuilder entryBuffer = new SqlBuilder();
-    private SqlBuilder entryAttributes = new SqlBuilder();
-    protected internal SqlBuilder KeyBuffer = new SqlBuilder();
+    protected internal CaseInsensitiveMap SelectedProperties = new CaseInsensitiveMap ();
+    private StringAppender entryBuffer = new StringAppender();
+    private StringAppender entryAttributes = new StringAppender();
+    protected internal StringAppender KeyBuffer = new StringAppender();
     internal string KeyValue = "";
 
     protected internal sealed class PropertyMapping
@@ -34,7 +34,7 @@ namespace FacebookConnector
       }
     }
 
-    protected internal JsonParser PropertyMap = new JsonParser();
+    protected internal CaseInsensitiveMap PropertyMap = new CaseInsensitiveMap();
     private string keyName = null;
     protected internal int EntriesWritten = 0;
     private string container = "";

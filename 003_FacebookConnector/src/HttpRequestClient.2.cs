@@ -39,9 +39,9 @@ namespace FacebookConnector {
 
 		private byte[] boundaryBytes = null;
 
-		private JsonParser requestHeaders = new JsonParser();
+		private CaseInsensitiveMap requestHeaders = new CaseInsensitiveMap();
 
-		private JsonParser formParameters = new JsonParser();
+		private CaseInsensitiveMap formParameters = new CaseInsensitiveMap();
 
 		private String queryData = "";
 
@@ -65,9 +65,9 @@ namespace FacebookConnector {
 
 		private Int32 statusCode = 0;
 
-		private JsonParser cookies = new JsonParser();
+		private CaseInsensitiveMap cookies = new CaseInsensitiveMap();
 
-		private JsonParser responseHeaders = new JsonParser();
+		private CaseInsensitiveMap responseHeaders = new CaseInsensitiveMap();
 		private byte[] receivedData = null;
 		private String receivedName = "";
 		private String receivedInfo = "";
@@ -655,8 +655,8 @@ namespace FacebookConnector {
 				this.SendFromTestFile(method);
 			} else {
 				responseText = null;
-				cookies = new JsonParser();
-				responseHeaders = new JsonParser();
+				cookies = new CaseInsensitiveMap();
+				responseHeaders = new CaseInsensitiveMap();
 				this.request.mr(url);
 				flag = !StringOps.V(method, "post");
 				if (!flag) {
@@ -670,7 +670,7 @@ namespace FacebookConnector {
 
 				flag = requestHeaders == null || !(requestHeaders.b() > 0);
 				if (!flag) {
-					SqlBuilder headers = new SqlBuilder();
+					StringAppender headers = new StringAppender();
 					KeyEnumerator keys = requestHeaders.C();
 					while (keys.Fu()) {
 						String name = (String)keys.Fm();
@@ -876,7 +876,7 @@ namespace FacebookConnector {
 						logArgs[0] = this.request.R();
 						logArgs[1] = this.request.mq("BytesTransferred");
 						responseLog.D(level, format, logArgs);
-						SqlBuilder entry = new SqlBuilder();
+						StringAppender entry = new StringAppender();
 						flag = StringHelper.Df(connectionId);
 						if (!flag) {
 							entry.Fg("[Connection: ").Fg(connectionId).Fg("]\t");
@@ -1153,8 +1153,8 @@ namespace FacebookConnector {
 
 				flag = !requestType.ToLower().Equals("xml");
 				if (!flag) {
-					ChannelWrapper actualXml = new ChannelWrapper();
-					ChannelWrapper expectedXml = new ChannelWrapper();
+					XmlDocumentWrapper actualXml = new XmlDocumentWrapper();
+					XmlDocumentWrapper expectedXml = new XmlDocumentWrapper();
 					actualXml.Resolve("ResolveXPathOnSet=false");
 					expectedXml.Resolve("ResolveXPathOnSet=false");
 					actualXml.Execute(postData);
@@ -1165,8 +1165,8 @@ namespace FacebookConnector {
 				} else {
 					flag = !requestType.ToLower().Equals("json");
 					if (!flag) {
-						SessionWrapper actualJson = new SessionWrapper();
-						SessionWrapper expectedJson = new SessionWrapper();
+						JsonDocumentWrapper actualJson = new JsonDocumentWrapper();
+						JsonDocumentWrapper expectedJson = new JsonDocumentWrapper();
 						actualJson.SetText(postData);
 						expectedJson.SetText(expectedRequest);
 						actualJson.SetValue("/");
@@ -1204,7 +1204,7 @@ namespace FacebookConnector {
 			}
 		}
 
-		private void CompareXml(ChannelWrapper actual, ChannelWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
+		private void CompareXml(XmlDocumentWrapper actual, XmlDocumentWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
 			Boolean flag = (caseSensitive || expected.GetCursorName().ToLower().Equals(actual.GetCursorName().ToLower())) && (!caseSensitive || expected.GetCursorName().Equals(actual.GetCursorName()));
 			if (!flag) {
 				throw new HttpClientException("Element names do not match. Expected " + expected.GetCursorName() + " but found " + actual.GetCursorName());
@@ -1271,7 +1271,7 @@ namespace FacebookConnector {
 			}
 		}
 
-		private void CompareJson(SessionWrapper actual, SessionWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
+		private void CompareJson(JsonDocumentWrapper actual, JsonDocumentWrapper expected, Boolean caseSensitive, Boolean ignoreOrder) {
 			Boolean flag = (caseSensitive || expected.GetValue().ToLower().Equals(actual.GetValue().ToLower())) && (!caseSensitive || expected.GetValue().Equals(actual.GetValue()));
 			if (!flag) {
 				throw new HttpClientException("Element names do not match. Expected " + expected.GetValue() + " but found " + actual.GetValue());
@@ -1314,8 +1314,8 @@ namespace FacebookConnector {
 		/// <summary>
 		/// Generates the actual multipart form post request that will be used to submit the POST.
 		/// </summary>
-		private String BuildMultipartBody(JsonParser parameters) {
-			SqlBuilder body = new SqlBuilder();
+		private String BuildMultipartBody(CaseInsensitiveMap parameters) {
+			StringAppender body = new StringAppender();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {
 				String name = (String)keys.Fm();
@@ -1365,8 +1365,8 @@ namespace FacebookConnector {
 		/// <summary>
 		/// This method assumes the data has already been URLEncoded.
 		/// </summary>
-		private static String BuildQueryString(JsonParser parameters) {
-			SqlBuilder query = new SqlBuilder();
+		private static String BuildQueryString(CaseInsensitiveMap parameters) {
+			StringAppender query = new StringAppender();
 			KeyEnumerator keys = parameters.C();
 			while (keys.Fu()) {
 				String name = (String)keys.Fm();

@@ -193,8 +193,8 @@ namespace FacebookConnector
 				if (StringHelper.Df(this.filePath)) {
 					throw new HttpClientException("Component failed to submit postdata when postdata was expected.");
 				} else if (validationType.ToLower().Equals("xml")) {
-					ChannelWrapper actualDoc = new ChannelWrapper();
-					ChannelWrapper expectedDoc = new ChannelWrapper();
+					XmlDocumentWrapper actualDoc = new XmlDocumentWrapper();
+					XmlDocumentWrapper expectedDoc = new XmlDocumentWrapper();
 
 					actualDoc.Resolve("ResolveXPathOnSet=false");
 					expectedDoc.Resolve("ResolveXPathOnSet=false");
@@ -206,8 +206,8 @@ namespace FacebookConnector
 					expectedDoc.SetSql("/[1]");
 					this.CompareXml(actualDoc, expectedDoc, caseSensitive);
 				}else if (validationType.ToLower().Equals("json") ) {
-					SessionWrapper actualJson = new SessionWrapper();
-					SessionWrapper expectedJson = new SessionWrapper();
+					JsonDocumentWrapper actualJson = new JsonDocumentWrapper();
+					JsonDocumentWrapper expectedJson = new JsonDocumentWrapper();
 					actualJson.SetText(filePath);
 					expectedJson.SetText(requests);
 					actualJson.SetValue("/");
@@ -254,7 +254,7 @@ namespace FacebookConnector
 		/// prefixes, counts, attributes (matched by position) and values must agree. Attribute and
 		/// element values are always compared case-sensitively, whatever caseSensitive says.
 		/// </summary>
-		private void CompareXml(ChannelWrapper cmp, ChannelWrapper exp, bool caseSensitive) {
+		private void CompareXml(XmlDocumentWrapper cmp, XmlDocumentWrapper exp, bool caseSensitive) {
 			//Check the name of the xml element here
 			if (!((caseSensitive || exp.GetCursorName().ToLower().Equals(cmp.GetCursorName().ToLower())) && (!caseSensitive || exp.GetCursorName().Equals(cmp.GetCursorName())))) {
 				throw new HttpClientException("Element names do not match. Expected " + exp.GetCursorName() + " but found " + cmp.GetCursorName());
@@ -316,7 +316,7 @@ namespace FacebookConnector
 		/// Same structural walk as CompareXml for JSON. Element text is always compared
 		/// case-sensitively.
 		/// </summary>
-		private void CompareJson(SessionWrapper cmp, SessionWrapper exp, bool caseSensitive) {
+		private void CompareJson(JsonDocumentWrapper cmp, JsonDocumentWrapper exp, bool caseSensitive) {
 			//Check the name of the json element here
 			if (!((caseSensitive || exp.GetValue().ToLower().Equals(cmp.GetValue().ToLower())) && (!caseSensitive || exp.GetValue().Equals(cmp.GetValue())))) {
 				throw new HttpClientException("Element names do not match. Expected " + exp.GetValue() + " but found " + cmp.GetValue());
@@ -387,8 +387,8 @@ namespace FacebookConnector
 			// Clears the previous response state before sending, so one instance can be reused
 			// across requests.
 			accept2 = null;
-			responseHeaders = new JsonParser();
-			responseParams = new JsonParser();
+			responseHeaders = new CaseInsensitiveMap();
+			responseParams = new CaseInsensitiveMap();
 			httpClient.mr(requestUrl);
 
 			if (!StringHelper.Df(userAgent)) {
@@ -446,7 +446,7 @@ namespace FacebookConnector
 			}
 			
 			if (this.headers != null && this.headers.b() > 0) {
-				SqlBuilder headerText = new SqlBuilder();
+				StringAppender headerText = new StringAppender();
 				KeyEnumerator keys = this.headers.C();
 				while (keys.Fu()) {
 					string key = (string) keys.Fm();
@@ -717,7 +717,7 @@ namespace FacebookConnector
 				if (!StringHelper.Df(this.requestTag)) {
 					LogManager.D(this.requestTag).D(2, "[Response] {0}", httpClient.R());
 	
-					SqlBuilder log = new SqlBuilder();
+					StringAppender log = new StringAppender();
 					log.Fg(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
 					log.Fg("[Request]\r\n[HTTP Headers]\r\n");
 					log.Fg("HTTP Auth Scheme: ").Fg(httpClient.V());
@@ -793,7 +793,7 @@ namespace FacebookConnector
 
 		public override string ResponseText() {
 			int code = this.responseCode;
-			SqlBuilder status = new SqlBuilder();
+			StringAppender status = new StringAppender();
 			// Formats a status line such as "HTTP/1.1 200 OK" from the values captured by OnStart,
 			// OnStatus or OnError.
 			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
@@ -802,7 +802,7 @@ namespace FacebookConnector
 
 		public override string ResponseUrl() {
 			int code = this.responseCode;
-			SqlBuilder status = new SqlBuilder();
+			StringAppender status = new StringAppender();
 			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
 			return status.ToString();
 		}
@@ -839,8 +839,8 @@ namespace FacebookConnector
 		/// Each part is a disposition line, a blank line, the value, LF, the boundary line, LF. The
 		/// boundary is created on first use.
 		/// </summary>
-		private string BuildFormData(JsonParser parameterCollection) {
-			SqlBuilder retVal = new SqlBuilder();
+		private string BuildFormData(CaseInsensitiveMap parameterCollection) {
+			StringAppender retVal = new StringAppender();
 
 			KeyEnumerator keys = parameterCollection.C();
 			while(keys.Fu()) {

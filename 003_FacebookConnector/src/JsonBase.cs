@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 namespace FacebookConnector {
 	internal class JsonBase : ConverterBase {
-		protected internal JsonParser ElementPaths;
+		protected internal CaseInsensitiveMap ElementPaths;
 		protected internal ColumnInfo CurrentNode;
 		protected internal ColumnInfo BackupNode;
 		protected internal string ArrayRootPath;
@@ -16,14 +16,14 @@ namespace FacebookConnector {
 		protected internal System.Exception Error;
 		protected internal string TextEncoding = "utf-8";
 		private int pushMode = ModeEachEntry;
-		protected internal JsonParser RenamedKeys = new JsonParser();
+		protected internal CaseInsensitiveMap RenamedKeys = new CaseInsensitiveMap();
 		protected internal ConnectionDictionary<string, ItemList<string>> ElementValues = new ConnectionDictionary<string, ItemList<string>>();
 		protected internal ConnectionDictionary<string, string> IncludedPaths = new ConnectionDictionary<string, string>();
 		protected internal ConnectionDictionary<string, string> StructuredPaths = new ConnectionDictionary<string, string>();
 		protected internal ConnectionDictionary<string, string> WildcardMap = new ConnectionDictionary<string, string>();
-		internal JsonParser KeyedPathMap = new JsonParser();
+		internal CaseInsensitiveMap KeyedPathMap = new CaseInsensitiveMap();
 		private string delimiter = ",";
-		private JsonParser aggregatePaths = new JsonParser();
+		private CaseInsensitiveMap aggregatePaths = new CaseInsensitiveMap();
 		private string outputFormat = JsonMode;
 		private bool jsonBufferOption = true;
 		private bool rootMode = false;
@@ -42,19 +42,19 @@ namespace FacebookConnector {
 		private int batchSize = -1;
 		protected internal ColumnList<ColumnInfo> PendingNodes = new ColumnList<ColumnInfo>();
 		protected internal ColumnList<ColumnInfo> SavedNodes = new ColumnList<ColumnInfo>();
-		protected internal SqlBuilder ValueBuffer = new SqlBuilder();
+		protected internal StringAppender ValueBuffer = new StringAppender();
 		protected internal bool LastValueNull = true;
-		protected internal SqlBuilder CurrentPathBuffer = new SqlBuilder(1024);
-		protected internal SqlBuilder ElementPathBuffer = new SqlBuilder(1024);
-		protected internal SqlBuilder ArrayPathBuffer = new SqlBuilder(1024);
+		protected internal StringAppender CurrentPathBuffer = new StringAppender(1024);
+		protected internal StringAppender ElementPathBuffer = new StringAppender(1024);
+		protected internal StringAppender ArrayPathBuffer = new StringAppender(1024);
 		protected internal ItemList<int> PathLengthStack = new ItemList<int>();
 		protected internal ItemList<int> ElementLengthStack = new ItemList<int>();
 		protected internal ItemList<int> ArrayLengthStack = new ItemList<int>();
 		protected internal bool IsInsideArray = false;
 		protected internal bool HasArrayRoot = false;
-		internal ConnectionDictionary<string, SqlBuilder> PendingValueBuffers = new ConnectionDictionary<string, SqlBuilder>();
-		internal ConnectionDictionary<string, SqlBuilder> PendingElementBuffers = new ConnectionDictionary<string, SqlBuilder>();
-		internal ConnectionDictionary<string, SqlBuilder> PendingArrayBuffers = new ConnectionDictionary<string, SqlBuilder>();
+		internal ConnectionDictionary<string, StringAppender> PendingValueBuffers = new ConnectionDictionary<string, StringAppender>();
+		internal ConnectionDictionary<string, StringAppender> PendingElementBuffers = new ConnectionDictionary<string, StringAppender>();
+		internal ConnectionDictionary<string, StringAppender> PendingArrayBuffers = new ConnectionDictionary<string, StringAppender>();
 		private bool isAggregating = false;
 		private int aggregateStartDepth = 0;
 		private string previousContainer = "~";
@@ -65,8 +65,8 @@ namespace FacebookConnector {
 		private int relativeDepth = -1;
 		private string rootToken = "";
 		private int limitDepth = -1;
-		internal SqlBuilder IndexBuffer = new SqlBuilder();
-		internal SqlBuilder DeferredPathBuffer = new SqlBuilder();
+		internal StringAppender IndexBuffer = new StringAppender();
+		internal StringAppender DeferredPathBuffer = new StringAppender();
 		public JsonBase(ActionContext context) {
 			if (context == null) {
 				throw new DateException("JsonBase", "The context must be specified for JsonBase to create items.");
@@ -78,17 +78,17 @@ namespace FacebookConnector {
 				SetRootMode(true);
 			}
 		}
-		public void ConvertSingle(string input, JsonParser columnMap, string path, bool keepEmptyArrays) {
+		public void ConvertSingle(string input, CaseInsensitiveMap columnMap, string path, bool keepEmptyArrays) {
 			ColumnList<string> paths = new ColumnList<string>();
 			paths.Add(path);
 			ConvertWithPaths(input, columnMap, paths, keepEmptyArrays);
 		}
-		public void ConvertWithPaths(string input, JsonParser columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
+		public void ConvertWithPaths(string input, CaseInsensitiveMap columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
 			Configure(columnMap, paths, keepEmptyArrays);
 			ApplyPrefix(input);
 			Flush();
 		}
-		public void Configure(JsonParser columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
+		public void Configure(CaseInsensitiveMap columnMap, ColumnList<string> paths, bool keepEmptyArrays) {
 			Tracker = new NodeTracker(this, this);
 			Tracker.V(false);
 			Tracker.t(false);
@@ -155,7 +155,7 @@ namespace FacebookConnector {
 			string normalized = NormalizePath(path);
 			StructuredPaths.o(normalized, normalized);
 		}
-		public void SetNameMap(JsonParser map) {
+		public void SetNameMap(CaseInsensitiveMap map) {
 			RenamedKeys = MapNames(map);
 		}
 		public string NormalizePath(string path) {
@@ -169,8 +169,8 @@ namespace FacebookConnector {
 			if (path.Length <= 0) {
 				return "";
 			}
-			SqlBuilder result = new SqlBuilder();
-			SqlBuilder index = new SqlBuilder();
+			StringAppender result = new StringAppender();
+			StringAppender index = new StringAppender();
 			bool inIndex = false;
 			for (int i = 0; i < path.Length; i++) {
 				char ch = path[i];
@@ -242,11 +242,11 @@ namespace FacebookConnector {
 			}
 			return path;
 		}
-		public JsonParser MapNames(JsonParser map) {
+		public CaseInsensitiveMap MapNames(CaseInsensitiveMap map) {
 			return MapKeys(map, false);
 		}
-		public JsonParser MapKeys(JsonParser map, bool keepTrailingIndex) {
-			JsonParser result = new JsonParser();
+		public CaseInsensitiveMap MapKeys(CaseInsensitiveMap map, bool keepTrailingIndex) {
+			CaseInsensitiveMap result = new CaseInsensitiveMap();
 			if (map == null) {
 				return result;
 			}
@@ -261,7 +261,7 @@ namespace FacebookConnector {
 		public void SetHandler(ServiceBase handler) {
 			Handler = handler;
 		}
-		public void SetPathFilters(JsonParser filters) {
+		public void SetPathFilters(CaseInsensitiveMap filters) {
 			aggregatePaths = MapNames(filters);
 		}
 		public void SetFormat(string format) {
@@ -284,7 +284,7 @@ namespace FacebookConnector {
 			bool batched = Handler != null && batchSize > 0;
 			if (sortColumns && IsRootMode()) {
 				if (PendingNodes.i() > 0) {
-					StringHelper.h((JsonParser)(object)PendingNodes.i(0).FT());
+					StringHelper.h((CaseInsensitiveMap)(object)PendingNodes.i(0).FT());
 				}
 				ElementValues = NodeFactory.D(ElementValues);
 				PendingValueBuffers = NodeFactory.h(PendingValueBuffers);
@@ -672,19 +672,19 @@ namespace FacebookConnector {
 						if (PendingArrayBuffers.ContainsKey(column)) {
 							PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingArrayBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else if (IsInsideArray) {
 						if (PendingElementBuffers.ContainsKey(column)) {
 							PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingElementBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else {
 						if (PendingValueBuffers.ContainsKey(column)) {
 							PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 						} else {
-							PendingValueBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+							PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					}
 				}
@@ -745,7 +745,7 @@ namespace FacebookConnector {
 										if (PendingArrayBuffers.ContainsKey(column)) {
 											PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingArrayBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								} else if (IsInsideArray) {
@@ -753,7 +753,7 @@ namespace FacebookConnector {
 										if (PendingElementBuffers.ContainsKey(column)) {
 											PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingElementBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								} else {
@@ -761,7 +761,7 @@ namespace FacebookConnector {
 										if (PendingValueBuffers.ContainsKey(column)) {
 											PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
 										} else {
-											PendingValueBuffers.o(column, new SqlBuilder(ValueBuffer.ToString()));
+											PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
 									}
 								}

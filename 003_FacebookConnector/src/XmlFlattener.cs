@@ -8,7 +8,7 @@ namespace FacebookConnector
 	/// </summary>
 	internal partial class XmlFlattener:XmlReaderBase, WriterBase
 	{
-		protected internal TokenRequest Paths;
+		protected internal NameValueTable Paths;
 		protected internal bool IsAggregating;
 		protected internal ObjectList Leaves;
 		protected internal ObjectList Wildcards;
@@ -28,14 +28,14 @@ namespace FacebookConnector
 		protected internal bool HasPaths;
 		protected internal bool WildcardsEnabled;
 		protected internal bool HasAttributePaths;
-		protected internal TokenRequest AttributePaths;
-		protected internal TokenRequest ResolvedPaths;
-		protected internal TokenRequest EmittedPaths;
+		protected internal NameValueTable AttributePaths;
+		protected internal NameValueTable ResolvedPaths;
+		protected internal NameValueTable EmittedPaths;
 		protected internal bool PendingRepeat;
 		protected internal System.String CachedText;
 		protected internal bool PageProviderReady;
 		protected internal IRequestContext Context;
-		protected internal DirectoryWrapper TextParser;
+		protected internal XmlParserWrapper TextParser;
 		protected internal OutputSink Sink;
 		protected internal System.String CurrentPath;
 		protected internal System.String RepeatSuffix;
@@ -44,7 +44,7 @@ namespace FacebookConnector
 		public static int DefaultOptions = WriteFlags.X;
 		public virtual void  InitializeWriter(ItemList<string> paths)
 		{
-			TextParser = new DirectoryWrapper(this);
+			TextParser = new XmlParserWrapper(this);
 			TextParser.SetRecursive(false);
 			TextParser.SetSecondFlag(false);
 			TextParser.Normalize("CacheContent=False");
@@ -125,12 +125,12 @@ namespace FacebookConnector
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamFlatten for flattening functionality.");
 		}
-		public virtual void  ReadFlattened(TokenRequest paths)
+		public virtual void  ReadFlattened(NameValueTable paths)
 		{
 			PrepareFlatten(paths, true);
 		}
 		
-		protected internal void  PrepareFlatten(TokenRequest paths, bool dropZeroIndex)
+		protected internal void  PrepareFlatten(NameValueTable paths, bool dropZeroIndex)
 		{
 			
 			Paths = BuildNodeTable(paths, PreserveWhitespace, dropZeroIndex);
@@ -154,7 +154,7 @@ namespace FacebookConnector
 							HasAttributePaths = true;
 							if (AttributePaths == null)
 							{
-								AttributePaths = new TokenRequest();
+								AttributePaths = new NameValueTable();
 							}
 							AttributePaths.O(path.Substring(0, (System.Math.Min(path.Length, slash + attribute)) - 0), "");
 						}
@@ -168,7 +168,7 @@ namespace FacebookConnector
 			throw new FilterException("XmlStream", "Use XmlStreamAggregate for aggregate functionality.");
 		}
 		
-		public virtual void  EndAggregate(TokenRequest paths)
+		public virtual void  EndAggregate(NameValueTable paths)
 		{
 			throw new FilterException("XmlStream", "Use XmlStreamAggregate for aggregate functionality.");
 		}

@@ -50,9 +50,9 @@ namespace FacebookConnector
 	}
 
 	/// <summary>A missing key in a response; the result is then empty unless ThrowsKeyNotFound is set.</summary>
-	internal class of : ConnectorException
+	internal class ResponseKeyNotFoundException : ConnectorException
 	{
-		public of(string message) : base("404", message)
+		public ResponseKeyNotFoundException(string message) : base("404", message)
 		{
 		}
 	}
@@ -208,9 +208,9 @@ namespace FacebookConnector
 			this.connection = connection;
 		}
 
-		public TokenRequest C(SQLQuery query, QueryParameterCollection parameters)
+		public NameValueTable C(SQLQuery query, QueryParameterCollection parameters)
 		{
-			TokenRequest input = new TokenRequest();
+			NameValueTable input = new NameValueTable();
 			if (parameters != null)
 			{
 				foreach (QueryParameter p in parameters)
@@ -234,9 +234,9 @@ namespace FacebookConnector
 		private readonly object target;
 		private readonly int commandType;
 		private readonly AuthLevel level;
-		private readonly TokenRequest headers;
+		private readonly NameValueTable headers;
 
-		public QueryRequest(SQLQuery query, QueryParameterCollection arguments, int depth, object target, int commandType, AuthLevel level, TokenRequest headers)
+		public QueryRequest(SQLQuery query, QueryParameterCollection arguments, int depth, object target, int commandType, AuthLevel level, NameValueTable headers)
 		{
 			this.query = query;
 			this.arguments = arguments;
@@ -247,7 +247,7 @@ namespace FacebookConnector
 			this.headers = headers;
 		}
 
-		public static QueryRequest d(string path, TokenRequest headers)
+		public static QueryRequest d(string path, NameValueTable headers)
 		{
 			return new QueryRequest(null, null, 0, path, 0, AuthLevel.ALL, headers);
 		}
@@ -255,7 +255,7 @@ namespace FacebookConnector
 		public SQLQuery u() { return query; }
 		public QueryParameterCollection A() { return arguments; }
 		public object W() { return target; }
-		public TokenRequest y() { return headers; }
+		public NameValueTable y() { return headers; }
 		public int E() { return depth; }
 		public int G() { return commandType; }
 		public AuthLevel Level() { return level; }
@@ -267,7 +267,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>Collects the rows a script pushes (A).</summary>
-	internal sealed class RequestOptions2 : RequestOptions
+	internal sealed class RowCollectingOptions : RequestOptions
 	{
 		private readonly ResultList<IParameterBag> rows = new ResultList<IParameterBag>();
 
@@ -281,9 +281,9 @@ namespace FacebookConnector
 	internal sealed class ScriptContext : RequestContext
 	{
 		public readonly QueryRequest Request;
-		public readonly RequestOptions2 Options;
+		public readonly RowCollectingOptions Options;
 
-		public ScriptContext(IParameterBag inputs, IDictionary<string, object> objects, QueryRequest request, RequestOptions2 options) : base(inputs, objects)
+		public ScriptContext(IParameterBag inputs, IDictionary<string, object> objects, QueryRequest request, RowCollectingOptions options) : base(inputs, objects)
 		{
 			Request = request;
 			Options = options;
@@ -587,7 +587,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>A context for a request: its inputs and the connection, query and parameters the operations read.</summary>
-		public IRequestContext G(QueryRequest request, RequestOptions2 options)
+		public IRequestContext G(QueryRequest request, RowCollectingOptions options)
 		{
 			IParameterBag input = RowFactory.q();
 			Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
@@ -608,7 +608,7 @@ namespace FacebookConnector
 				}
 				objects["parameters"] = request.A();
 			}
-			return new ScriptContext(input, objects, request, options ?? new RequestOptions2());
+			return new ScriptContext(input, objects, request, options ?? new RowCollectingOptions());
 		}
 
 		/// <summary>Runs the plan in the context; its rows go to the context's options.</summary>
@@ -637,9 +637,9 @@ namespace FacebookConnector
 		protected readonly ExecutionSession session;
 		protected readonly IRequestContext context;
 		protected readonly object target;
-		protected readonly TokenRequest headers;
+		protected readonly NameValueTable headers;
 
-		public SyncDataRequest(ExecutionSession session, IRequestContext context, object target, TokenRequest headers)
+		public SyncDataRequest(ExecutionSession session, IRequestContext context, object target, NameValueTable headers)
 		{
 			this.session = session;
 			this.context = context;
@@ -665,14 +665,14 @@ namespace FacebookConnector
 
 	internal class LegacyHttpRequest : SyncDataRequest
 	{
-		public LegacyHttpRequest(ExecutionSession session, IRequestContext context, object target, TokenRequest headers, RequestOptions options) : base(session, context, target, headers)
+		public LegacyHttpRequest(ExecutionSession session, IRequestContext context, object target, NameValueTable headers, RequestOptions options) : base(session, context, target, headers)
 		{
 		}
 	}
 
 	internal class HttpRequest2 : SyncDataRequest
 	{
-		public HttpRequest2(ExecutionSession session, IRequestContext context, object target, TokenRequest headers, SQLQuery query, RequestOptions options) : base(session, context, target, headers)
+		public HttpRequest2(ExecutionSession session, IRequestContext context, object target, NameValueTable headers, SQLQuery query, RequestOptions options) : base(session, context, target, headers)
 		{
 		}
 	}
@@ -746,11 +746,11 @@ namespace FacebookConnector
 		protected readonly SQLQuery query;
 		protected readonly QueryParameterCollection arguments;
 		protected readonly object target;
-		protected readonly TokenRequest headers;
+		protected readonly NameValueTable headers;
 		private ResultList<IParameterBag> rows;
 		private string nextPage;
 
-		public PagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers)
+		public PagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers)
 		{
 			this.owner = owner;
 			this.connection = connection;
@@ -773,7 +773,7 @@ namespace FacebookConnector
 			string next = null;
 			do
 			{
-				TokenRequest input = new TokenRequest();
+				NameValueTable input = new NameValueTable();
 				if (headers != null)
 				{
 					foreach (KeyValuePair<string, object> pair in headers)
@@ -786,7 +786,7 @@ namespace FacebookConnector
 					input.O("rows@next", next);
 				}
 				QueryRequest page = new QueryRequest(query, arguments, request.E(), target, request.G(), request.Level(), input);
-				IRequestContext pageContext = session.G(page, new RequestOptions2());
+				IRequestContext pageContext = session.G(page, new RowCollectingOptions());
 				IDataRequest data = owner.CreateDataRequest(pageContext, target, input);
 				data.Run();
 				ResultList<IParameterBag> pageRows = data.ea();
@@ -823,21 +823,21 @@ namespace FacebookConnector
 
 	internal sealed class ServerPagedReader : PagedReader
 	{
-		public ServerPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers) : base(owner, connection, context, query, arguments, target, headers)
+		public ServerPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
 
 	internal sealed class ClientPagedReader : PagedReader
 	{
-		public ClientPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, TokenRequest headers) : base(owner, connection, context, query, arguments, target, headers)
+		public ClientPagedReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, object target, NameValueTable headers) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
 
 	internal sealed class ParallelReader : PagedReader
 	{
-		public ParallelReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, int depth, object target, TokenRequest headers, int commandType) : base(owner, connection, context, query, arguments, target, headers)
+		public ParallelReader(QueryExecutorBase owner, ConnectionSession connection, IRequestContext context, SQLQuery query, QueryParameterCollection arguments, int depth, object target, NameValueTable headers, int commandType) : base(owner, connection, context, query, arguments, target, headers)
 		{
 		}
 	}
@@ -875,9 +875,9 @@ namespace FacebookConnector
 		private readonly int depth;
 		private readonly int commandType;
 		private readonly string requestKey;
-		private readonly TokenRequest headers;
+		private readonly NameValueTable headers;
 
-		public SlicedQueryReader(QueryExecutorBase owner, SQLQuery[] slices, QueryParameterCollection arguments, int depth, int commandType, string requestKey, TokenRequest headers)
+		public SlicedQueryReader(QueryExecutorBase owner, SQLQuery[] slices, QueryParameterCollection arguments, int depth, int commandType, string requestKey, NameValueTable headers)
 		{
 			this.owner = owner;
 			this.slices = slices;

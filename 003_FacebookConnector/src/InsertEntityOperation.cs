@@ -2,7 +2,7 @@ using System;
 
 namespace FacebookConnector
 {
-    internal class FacebookOperation2 : ReportRequestBase, IRequestHandler, IResponseSink
+    internal class InsertEntityOperation : ReportRequestBase, IRequestHandler, IResponseSink
     {
         public string GetDescription()
         {
@@ -12,8 +12,7 @@ namespace FacebookConnector
             stringBuilder.Append("<output name='id'             desc='Id of the returned entity.' />");
             stringBuilder.Append("<output name='*'              desc='Entities may be returned with many values.' />");
             stringBuilder.Append("</mirorel:info>");
-            string result = stringBuilder.ToString();
-            return result;
+            return stringBuilder.ToString();
         }
         public void Execute(IRequestContext model)
         {
@@ -43,11 +42,11 @@ namespace FacebookConnector
             {
                 try
                 {
-                    RunRequest((IRequestHandler)new RelationInsert(), RequestParams, (IResponseSink)this);
+                    RunRequest(new RelationInsert(), RequestParams, this);
                 }
                 catch (ConnectorException ex)
                 {
-                    throw new ConnectorException((Exception)ex);
+                    throw new ConnectorException(ex);
                 }
             }
             Run(true);

@@ -7,7 +7,7 @@ namespace FacebookConnector {
 	/// </summary>
 	internal class InsightSearch : JsonDataRequest, IOperation {
 		public string GetInputDescription() {
-			var sb = new SqlBuilder();
+			var sb = new StringAppender();
 			sb.Fg("<mirorel:info                    desc='Performs a generic search on a given type.'>");
 			sb.Fg(FacebookRequestBase.CommonInputs);
 			sb.Fg("<input name='URL'            desc='Setting a URL will cause the search to ignore all other inputs. A search will be performed exclusively with the passed URL. For example, a url returned as nextpage or prevpage could be used here.' />");
@@ -47,7 +47,7 @@ namespace FacebookConnector {
 					id = request.Bm("Target") + (isApp ? "/app_insights/" : "/insights/") + request.Bm("InsightName");
 				}
 
-				var parameters = new JsonParser();
+				var parameters = new CaseInsensitiveMap();
 				// Only filters that were supplied become query parameters, so an empty Period or
 				// date is left out of the address rather than sent blank.
 				if (!StringHelper.Df(request.Bm("Period"))) parameters.y("period", request.Bm("Period"));
@@ -90,8 +90,8 @@ namespace FacebookConnector {
 		/// caller only invokes this with at least one parameter, since an empty builder would make
 		/// the trimmed length negative.
 		/// </summary>
-		string BuildQueryString(JsonParser parameters) {
-			var builder = new SqlBuilder();
+		string BuildQueryString(CaseInsensitiveMap parameters) {
+			var builder = new StringAppender();
 			var keys = parameters.C();
 			while (keys.Fu()) {
 				var key = (string)keys.Fm();
