@@ -6,7 +6,7 @@ namespace GoogleSheets
     /// Builds the value of an HTTP Digest Authorization header from the last parsed challenge, the
     /// stored credentials and the request. Call ParseChallenge before BuildAuthorizationHeader.
     /// </summary>
-    internal sealed class DigestAuthenticator2
+    internal sealed class HttpDigestAuthenticator
     {
         /// <summary>
         /// Clears only the challenge state. Credentials and the request stay set, so a new
@@ -50,7 +50,7 @@ namespace GoogleSheets
         private string method = "";
         private byte[] body = new byte[0];
 
-        public DigestAuthenticator2()
+        public HttpDigestAuthenticator()
         {
             ResetAll();
         }
