@@ -18,7 +18,7 @@ namespace GoogleSheets {
     protected internal int LastRow = -1;
     protected internal int LastColumn = -1; 
 
-    private ByteBuffer2 b64encoder = null; 
+    private Utf8ByteBuffer b64encoder = null; 
     private FeedClient atomWriter = null;
     private ApiException lastBatchError = null;
 
@@ -156,7 +156,7 @@ namespace GoogleSheets {
       atomWriter.h((JsonObjectMap)null, "/feed/entry/", true);
       atomWriter.K(true);
 
-      b64encoder = new ByteBuffer2();
+      b64encoder = new Utf8ByteBuffer();
       string xmlResponse = null;
 
       // perform the query

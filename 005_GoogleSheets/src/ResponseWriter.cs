@@ -5,7 +5,7 @@ namespace GoogleSheets
 	/// </summary>
 	internal class ResponseWriter : OutputWriter
 	{
-		protected internal ByteBuffer2 content = new ByteBuffer2();
+		protected internal Utf8ByteBuffer content = new Utf8ByteBuffer();
 		private bool writeResponse = true;
 		public ResponseWriter(IRequestContext c)
 			: base(c)

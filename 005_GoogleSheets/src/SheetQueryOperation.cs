@@ -9,7 +9,7 @@ namespace GoogleSheets
     {
         // googleSheetQuery
         private JsonReader jsonReader;
-        private ByteBuffer2 responseBuffer = null;
+        private Utf8ByteBuffer responseBuffer = null;
         private FeedClient feedClient = null;
         private ApiException pendingError = null;
 
@@ -157,7 +157,7 @@ namespace GoogleSheets
             feedClient.h(map, (ErrorContext.fY(context.HY("rowid"))) ? "/feed/entry" : "/entry", true);
             feedClient.K(true);
 
-            responseBuffer = new ByteBuffer2();
+            responseBuffer = new Utf8ByteBuffer();
 
             // Send HTTP GET request to the Google server to get the data
             SendRequestWithProgress(GoogleServiceBase.GetAction, null, token, url, "3.0", this);

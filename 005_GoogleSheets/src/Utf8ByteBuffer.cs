@@ -5,7 +5,7 @@ namespace GoogleSheets {
   /// <summary>
   /// Growable byte buffer. Only the first length bytes are valid.
   /// </summary>
-  internal class ByteBuffer2
+  internal class Utf8ByteBuffer
   {
     public static byte[] Empty = new byte[0];
 
@@ -20,17 +20,17 @@ namespace GoogleSheets {
 
     private bool collectOnGrow = false;
 
-    public ByteBuffer2() {
+    public Utf8ByteBuffer() {
       buffer = new byte[256];
       initialCapacity = -1;
 }
 
-    public ByteBuffer2(int capacity) {
+    public Utf8ByteBuffer(int capacity) {
       buffer = new byte[capacity];
       initialCapacity = capacity;
 }
 
-    public ByteBuffer2 WithEncoding(String encodingName) {
+    public Utf8ByteBuffer WithEncoding(String encodingName) {
       encoding = encodingName;
       return this;
 }
@@ -45,18 +45,18 @@ namespace GoogleSheets {
         buffer = new byte[initialCapacity];
     }
  
-    public ByteBuffer2 AppendString(String text) {
+    public Utf8ByteBuffer AppendString(String text) {
       return AppendBytes(ErrorContext.KL(text, encoding));
     }
 
-    public ByteBuffer2 AppendBytes(byte[] data) {
+    public Utf8ByteBuffer AppendBytes(byte[] data) {
       return AppendRange(data, 0, data.Length);
     }
 
     /// <summary>
     /// end is exclusive. A null array is ignored and appends nothing.
     /// </summary>
-    public ByteBuffer2 AppendRange(byte[] data, int start, int end) {
+    public Utf8ByteBuffer AppendRange(byte[] data, int start, int end) {
 
       if (data != null) {
         
@@ -70,14 +70,14 @@ namespace GoogleSheets {
       return this;
     }
 
-    public ByteBuffer2 AppendByte(byte value) {
+    public Utf8ByteBuffer AppendByte(byte value) {
 
       EnsureCapacity(1);
       buffer[length++] = value;
       return this;
     }
 
-    public ByteBuffer2 RemoveRange(int start, int end) {
+    public Utf8ByteBuffer RemoveRange(int start, int end) {
 
       if (0 <= start && start < end && end <= length) {
         ArrayHelpers.S(buffer, end, buffer, start, length - end);
