@@ -18,7 +18,7 @@ namespace GoogleSheets {
     protected internal int LastRow = -1;
     protected internal int LastColumn = -1; 
 
-    private Utf8ByteBuffer b64encoder = null; 
+    private Utf8ByteBuffer responseBuffer = null; 
     private FeedClient atomWriter = null;
     private ApiException lastBatchError = null;
 
@@ -156,7 +156,7 @@ namespace GoogleSheets {
       atomWriter.h((JsonObjectMap)null, "/feed/entry/", true);
       atomWriter.K(true);
 
-      b64encoder = new Utf8ByteBuffer();
+      responseBuffer = new Utf8ByteBuffer();
       string xmlResponse = null;
 
       // perform the query
@@ -288,14 +288,14 @@ namespace GoogleSheets {
     public void ValidateCertificate(byte[] bytes, string openTag, string localName, string attrs, bool[] queued) { }
 
     /// <summary>
-    /// Only code 1 carries feed bytes. The encoder holds back an incomplete trailing character so
+    /// Only code 1 carries feed bytes. The buffer holds back an incomplete trailing character so
     /// that a multibyte character split across chunks is not decoded half at a time.
     /// </summary>
     public void OnDataReceived(int int_0, long long_0, int int_1, byte[] byte_0) {
       if (int_0 == 1) {
         try {
-          b64encoder.AppendBytes(byte_0);
-          atomWriter.B(b64encoder.TrimIncompleteCharacter());
+          responseBuffer.AppendBytes(byte_0);
+          atomWriter.B(responseBuffer.TrimIncompleteCharacter());
         } catch (ApiException ex) {
           lastBatchError = ex;
         }
