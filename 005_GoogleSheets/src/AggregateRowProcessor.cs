@@ -11,7 +11,7 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-            xVj stream = new xVj();
+            DetachedContextFactory stream = new DetachedContextFactory();
 			aggregate = new ResultWriter(stream.A());
 			aggregate.dd(false);
 			EvdeFen.Sql.ColumnInfo c;

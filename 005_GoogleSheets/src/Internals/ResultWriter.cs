@@ -91,7 +91,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>A context of its own for a reader whose rows are only looked at (the aggregate row step): A gives it.</summary>
-	internal sealed class xVj {
+	internal sealed class DetachedContextFactory {
 		public IRequestContext A() { return new RequestContext(new JsonWriter()); }
 	}
 }
