@@ -355,7 +355,7 @@ namespace GoogleSheets {
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", typeof(DefineTableOperation));
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.EXECUTEOPERATION", typeof(SheetsOperation));
             operations.R("MELMETRO.GOOGLESHEETSADOOPS.TESTCONNECTION", typeof(TestConnectionOperation));
-            operations.R("MELMETRO.GOOGLESHEETSADOOPS.LISTSHEETS", typeof(ListSpreadsheetsOperation2));
+            operations.R("MELMETRO.GOOGLESHEETSADOOPS.LISTSHEETS", typeof(ListSheetsOperation));
             operations.R("COREOPS.CREATESCHEMA", typeof(CreateSchemaOperation));
             operations.R("COREOPS.CLEARMETADATACACHE", typeof(ClearMetadataCacheOperation));
 

@@ -124,7 +124,7 @@ namespace GoogleSheets {
 	/// The sheets of a spreadsheet (the Sheets table): one row a sheet, with the spreadsheet's id
 	/// and name and the sheet's properties.
 	/// </summary>
-	internal class ListSpreadsheetsOperation2 : SheetsConnection, IApiMethod {
+	internal class ListSheetsOperation : SheetsConnection, IApiMethod {
 		public override void Process(IRequestContext context) {
 			Configure(context);
 			string id = ErrorContext.YI(dbf.Hr("spreadsheetid"), "");
