@@ -2468,52 +2468,52 @@ namespace GoogleSheets {
       SymmetricDecryptor k;
       bool ad = !(encryptionAlgorithm == 0);
       if (!ad) {
-        k = new CbcDecryptor128A(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
+        k = new AesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
       }
       else {
         ad = !(encryptionAlgorithm == 1);
         if (!ad) {
-          k = new CbcDecryptor64A(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+          k = new BlowfishDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
         }
         else {
           ad = !(encryptionAlgorithm == 2);
           if (!ad) {
-            k = new CbcDecryptor64B(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+            k = new Cast5Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
           }
           else {
             ad = !(encryptionAlgorithm == 3);
             if (!ad) {
-              k = new CbcDecryptor64C(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+              k = new DesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
             }
             else {
               ad = !(encryptionAlgorithm == 4);
               if (!ad) {
-                k = new CbcDecryptor64D(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                k = new IdeaDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
               }
               else {
                 ad = !(encryptionAlgorithm == 5);
                 if (!ad) {
-                  k = new CbcDecryptor64E(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                  k = new Rc2Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                 }
                 else {
                   ad = !(encryptionAlgorithm == 6);
                   if (!ad) {
-                    k = new CbcDecryptorNoBlock(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7);
+                    k = new Rc4Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7);
                   }
                   else {
                     ad = !(encryptionAlgorithm == 7);
                     if (!ad) {
-                      k = new CbcDecryptor64F(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                      k = new XxteaDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                     }
                     else {
                       ad = !(encryptionAlgorithm == 8);
                       if (!ad) {
-                        k = new CbcDecryptor64G(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                        k = new TripleDesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                       }
                       else {
                         ad = !(encryptionAlgorithm == 9);
                         if (!ad) {
-                          k = new CbcDecryptor128B(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
+                          k = new TwofishDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
                         }
                         else {
                           throw new ApiException2(2801, "Error when get decryptor.");

@@ -283,43 +283,43 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>AES (the Drive client's algorithm 0).</summary>
-	internal sealed class CbcDecryptor128A : SymmetricDecryptor {
-		public CbcDecryptor128A(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("aes", key, iv, mode, padding) { }
+	internal sealed class AesDecryptor : SymmetricDecryptor {
+		public AesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("aes", key, iv, mode, padding) { }
 	}
 	/// <summary>Twofish (algorithm 9).</summary>
-	internal sealed class CbcDecryptor128B : SymmetricDecryptor {
-		public CbcDecryptor128B(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("twofish", key, iv, mode, padding) { }
+	internal sealed class TwofishDecryptor : SymmetricDecryptor {
+		public TwofishDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("twofish", key, iv, mode, padding) { }
 	}
 	/// <summary>Blowfish (algorithm 1).</summary>
-	internal sealed class CbcDecryptor64A : SymmetricDecryptor {
-		public CbcDecryptor64A(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("blowfish", key, iv, mode, padding) { }
+	internal sealed class BlowfishDecryptor : SymmetricDecryptor {
+		public BlowfishDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("blowfish", key, iv, mode, padding) { }
 	}
 	/// <summary>CAST5 (algorithm 2).</summary>
-	internal sealed class CbcDecryptor64B : SymmetricDecryptor {
-		public CbcDecryptor64B(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("cast5", key, iv, mode, padding) { }
+	internal sealed class Cast5Decryptor : SymmetricDecryptor {
+		public Cast5Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("cast5", key, iv, mode, padding) { }
 	}
 	/// <summary>DES (algorithm 3).</summary>
-	internal sealed class CbcDecryptor64C : SymmetricDecryptor {
-		public CbcDecryptor64C(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("des", key, iv, mode, padding) { }
+	internal sealed class DesDecryptor : SymmetricDecryptor {
+		public DesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("des", key, iv, mode, padding) { }
 	}
 	/// <summary>IDEA (algorithm 4).</summary>
-	internal sealed class CbcDecryptor64D : SymmetricDecryptor {
-		public CbcDecryptor64D(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("idea", key, iv, mode, padding) { }
+	internal sealed class IdeaDecryptor : SymmetricDecryptor {
+		public IdeaDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("idea", key, iv, mode, padding) { }
 	}
 	/// <summary>RC2 (algorithm 5).</summary>
-	internal sealed class CbcDecryptor64E : SymmetricDecryptor {
-		public CbcDecryptor64E(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("rc2", key, iv, mode, padding) { }
+	internal sealed class Rc2Decryptor : SymmetricDecryptor {
+		public Rc2Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("rc2", key, iv, mode, padding) { }
 	}
 	/// <summary>XXTEA, the TEA family's default (algorithm 7).</summary>
-	internal sealed class CbcDecryptor64F : SymmetricDecryptor {
-		public CbcDecryptor64F(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("xxtea", key, iv, mode, padding) { }
+	internal sealed class XxteaDecryptor : SymmetricDecryptor {
+		public XxteaDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("xxtea", key, iv, mode, padding) { }
 	}
 	/// <summary>Triple DES (algorithm 8).</summary>
-	internal sealed class CbcDecryptor64G : SymmetricDecryptor {
-		public CbcDecryptor64G(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("3des", key, iv, mode, padding) { }
+	internal sealed class TripleDesDecryptor : SymmetricDecryptor {
+		public TripleDesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("3des", key, iv, mode, padding) { }
 	}
 	/// <summary>RC4, a stream cipher without blocks (algorithm 6).</summary>
-	internal sealed class CbcDecryptorNoBlock : SymmetricDecryptor {
-		public CbcDecryptorNoBlock(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding) : base("rc4", key, iv, mode, padding) { }
+	internal sealed class Rc4Decryptor : SymmetricDecryptor {
+		public Rc4Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding) : base("rc4", key, iv, mode, padding) { }
 	}
 }
