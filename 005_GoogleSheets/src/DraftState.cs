@@ -41,8 +41,8 @@ namespace GoogleSheets {
 		}
 
 		// Fields
-		private FacebookUrlEncoder primaryBuffer = new FacebookUrlEncoder();
+		private StringHolder primaryBuffer = new StringHolder();
 
-		private FacebookUrlEncoder secondaryBuffer = new FacebookUrlEncoder();
+		private StringHolder secondaryBuffer = new StringHolder();
 	}
 }

@@ -49,32 +49,32 @@ namespace GoogleSheets {
 
     private ItemList requestParams = new ItemList();
 
-    private FacebookUrlEncoder reservedTextA = new FacebookUrlEncoder();
-    private FacebookUrlEncoder filesPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder downloadTempFile = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionIv = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionKey = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionPassword = new FacebookUrlEncoder();
-    private FacebookUrlEncoder docsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder drawingsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder sheetsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder slidesExportFormat = new FacebookUrlEncoder();
+    private StringHolder reservedTextA = new StringHolder();
+    private StringHolder filesPageToken = new StringHolder();
+    private StringHolder downloadTempFile = new StringHolder();
+    private StringHolder encryptionIv = new StringHolder();
+    private StringHolder encryptionKey = new StringHolder();
+    private StringHolder encryptionPassword = new StringHolder();
+    private StringHolder docsExportFormat = new StringHolder();
+    private StringHolder drawingsExportFormat = new StringHolder();
+    private StringHolder sheetsExportFormat = new StringHolder();
+    private StringHolder slidesExportFormat = new StringHolder();
     private LocalFilePathHolder localFilePath = new LocalFilePathHolder();
-    private FacebookUrlEncoder reservedTextB = new FacebookUrlEncoder();
-    private FacebookUrlEncoder permissionsPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder rawRequest = new FacebookUrlEncoder();
-    private FacebookUrlEncoder rawResponse = new FacebookUrlEncoder();
+    private StringHolder reservedTextB = new StringHolder();
+    private StringHolder permissionsPageToken = new StringHolder();
+    private StringHolder rawRequest = new StringHolder();
+    private StringHolder rawResponse = new StringHolder();
     private ByteBuffer contentBytes = new ByteBuffer();
-    private FacebookUrlEncoder folderPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder uploadSessionUrl = new FacebookUrlEncoder();
-    private FacebookUrlEncoder teamDriveId = new FacebookUrlEncoder();
-    private FacebookUrlEncoder teamDrivesPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder tempPath = new FacebookUrlEncoder();
+    private StringHolder folderPageToken = new StringHolder();
+    private StringHolder uploadSessionUrl = new StringHolder();
+    private StringHolder teamDriveId = new StringHolder();
+    private StringHolder teamDrivesPageToken = new StringHolder();
+    private StringHolder tempPath = new StringHolder();
     private IDriveEventListener listener = null;
     private IStream downloadStream = null;
     private IStream uploadStream = null;
 
-    private FacebookUrlEncoder hostName = new FacebookUrlEncoder();
+    private StringHolder hostName = new StringHolder();
 
     private StructuredWriter requestWriter;
 
@@ -82,7 +82,7 @@ namespace GoogleSheets {
 
     private bool multiRequest;
 
-    private FacebookUrlEncoder reservedTextC = new FacebookUrlEncoder();
+    private StringHolder reservedTextC = new StringHolder();
 
     private int totalChunks;
 
@@ -415,7 +415,7 @@ namespace GoogleSheets {
 
     protected internal override string ResolveSetting(RequestArguments aa) {
       int ab;
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       JsonNode ae;
       bool ag = !aa.p("CanCreateTeamDrives") || !aa.O();
@@ -554,7 +554,7 @@ namespace GoogleSheets {
                                   if (!ag) {
                                     throw new ApiException2(629, "Invalid index.");
                                   }
-                                  ac = new FacebookUrlEncoder();
+                                  ac = new StringHolder();
                                   GetNormalizedFileName(((FileResource)(resourceItems.p(ab))), ac);
                                   return ac.W();
                                 }
@@ -800,7 +800,7 @@ namespace GoogleSheets {
     // Deletes a file or folder.
     public void DeleteFile(string aa) {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/files");
       ab.q('/');
       ab.Nd(aa);
@@ -811,7 +811,7 @@ namespace GoogleSheets {
     // Deletes a team drive.
     public void DeleteTeamDrive(string aa) {
       RequireValue(aa, "Must specify a team drive Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/teamdrives");
       ab.q('/');
       ab.Nd(aa);
@@ -824,13 +824,13 @@ namespace GoogleSheets {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
       FileResource ac = new FileResource();
       this.LoadResource(aa, ac);
-      FacebookUrlEncoder ad, ae, af, ag;
+      StringHolder ad, ae, af, ag;
       bool ah = !(ac.EC() == 1);
       if (!ah) {
         throw new ApiException2(636, "The specified resource is a folder and cannot be downloaded.");
       }
-      ad = new FacebookUrlEncoder();
-      ae = new FacebookUrlEncoder();
+      ad = new StringHolder();
+      ae = new StringHolder();
       ad.K(ab);
       ah = !(ad.s() == 0);
       if (!ah) {
@@ -841,8 +841,8 @@ namespace GoogleSheets {
       if (!ah) {
         ah = !(localFilePath.u() > 0 && ae.s() > 0);
         if (!ah) {
-          af = new FacebookUrlEncoder();
-          ag = new FacebookUrlEncoder();
+          af = new StringHolder();
+          ag = new StringHolder();
           af.K(localFilePath.W());
           ag.Nh(ae);
           af.j();
@@ -897,13 +897,13 @@ namespace GoogleSheets {
     public void FilterByParentIds(string aa) {
       StringList ab = new StringList();
       this.SplitList(aa, ",", ab);
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       bool ae = !(ab.C() == 0);
       if (!ae) {
         throw new ApiException2(202, "Must supply at least one folder Id when calling this method.");
       }
-      ac = new FacebookUrlEncoder();
+      ac = new StringHolder();
       ad = 0;
       while (ad < ab.C()) {
         ae = ad <= 0;
@@ -922,7 +922,7 @@ namespace GoogleSheets {
     // Generates a list of all of the permissions set on a file or folder on Google Sheets.
     public void ListPermissions(string aa) {
       RequireValue(aa, "Must specify a file, folder, or team drive Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/files");
       ab.q('/');
       ab.Nd(aa);
@@ -1024,13 +1024,13 @@ namespace GoogleSheets {
       int ab = 0;
       while (ab < permissionItems.g()) {
         PermissionResource ac = ((PermissionResource)(permissionItems.p(ab)));
-        FacebookUrlEncoder ae;
+        StringHolder ae;
         try {
           this.ApplyPermission(aa, ac);
         }
         catch (System.Exception ad) {
           multiRequest = false;
-          ae = new FacebookUrlEncoder();
+          ae = new StringHolder();
           ae.K("The following error occurred while processing the Permission item at index ");
           ae.E(ab);
           ae.j(": ");
@@ -1047,10 +1047,10 @@ namespace GoogleSheets {
     public void RemoveResource(string aa) {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
       FileResource ab = FindResource(aa);
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       bool ad = ab != null;
       if (!ad) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K("Could not find an item in the Resource");
         ac.j("s collection property");
         ac.j(" with the specified resource Id.");
@@ -1077,13 +1077,13 @@ namespace GoogleSheets {
 
     private void ApplyPermission(string aa, PermissionResource ab) {
       int ac = ab.B();
-      FacebookUrlEncoder ad, ae;
+      StringHolder ad, ae;
       int af;
       bool ag = !(ac == 0);
       if (!ag) {
       }
       else {
-        ad = new FacebookUrlEncoder();
+        ad = new StringHolder();
         ad.K("/drive/v3/files");
         ad.q('/');
         ad.Nd(aa);
@@ -1105,7 +1105,7 @@ namespace GoogleSheets {
           if (!ag) {
             SetParam(requestParams, "transferOwnership", "true");
           }
-          ae = new FacebookUrlEncoder();
+          ae = new StringHolder();
           requestWriter.WriteStartObject();
           FormatRole(ab.m(), ae);
           requestWriter.WritePropertyValue("role", ae.W(), 2);
@@ -1187,9 +1187,9 @@ namespace GoogleSheets {
     }
 
     private void DownloadContent(string aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
+      StringHolder ac = new StringHolder();
+      StringHolder ad = new StringHolder();
       bool af;
       try {
         ab.K("/drive/v3/files");
@@ -1264,7 +1264,7 @@ namespace GoogleSheets {
 
     private void ExportContent(string aa, string ab) {
       this.CheckOverwrite();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       try {
         ac.K("/drive/v3/files");
         ac.q('/');
@@ -1309,7 +1309,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void GetCorpora(int aa, FacebookUrlEncoder ab) {
+    private void GetCorpora(int aa, StringHolder ab) {
       bool ac = !(aa == 3);
       if (!ac) {
         ab.K("user,allTeamDrives");
@@ -1331,19 +1331,19 @@ namespace GoogleSheets {
       }
     }
 
-    private void GetNormalizedFileName(FileResource aa, FacebookUrlEncoder ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+    private void GetNormalizedFileName(FileResource aa, StringHolder ab) {
+      StringHolder ac = new StringHolder();
+      StringHolder ad = new StringHolder();
       ab.K(aa.R());
       ac.K(aa.d());
-      FacebookUrlEncoder ae, af;
+      StringHolder ae, af;
       bool ag = ab.s() <= 0 || !(ac.s() > 0);
       if (!ag) {
         ResolveExportFormat(ac, ad);
         ag = ac.s() <= 0 || !(ad.s() > 0);
         if (!ag) {
-          ae = new FacebookUrlEncoder();
-          af = new FacebookUrlEncoder();
+          ae = new StringHolder();
+          af = new StringHolder();
           ae.Nh(ab);
           af.Nh(ad);
           ae.j();
@@ -1386,7 +1386,7 @@ namespace GoogleSheets {
       return ab;
     }
 
-    private void FormatRole(int aa, FacebookUrlEncoder ab) {
+    private void FormatRole(int aa, StringHolder ab) {
       bool ac = !(aa == 4);
       if (!ac) {
         ab.K("organizer");
@@ -1438,7 +1438,7 @@ namespace GoogleSheets {
       return ab;
     }
 
-    private void FormatPermissionType(int aa, FacebookUrlEncoder ab) {
+    private void FormatPermissionType(int aa, StringHolder ab) {
       bool ac = !(aa == 3);
       if (!ac) {
         ab.K("anyone");
@@ -1461,7 +1461,7 @@ namespace GoogleSheets {
     }
 
     private void FetchResource(string aa, FileResource ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K("/drive/v3/files");
       ac.q('/');
       ac.Nd(aa);
@@ -1470,7 +1470,7 @@ namespace GoogleSheets {
     }
 
     private void ListResources(bool aa) {
-      FacebookUrlEncoder ab, ac;
+      StringHolder ab, ac;
       bool ad = listResourcesScope < 2 || includeTeamDriveItems;
       if (!ad) {
         throw new ApiException2(202, "IncludeTeamDriveItems must be True when ListResourcesScope is set to 2 or 3.");
@@ -1479,8 +1479,8 @@ namespace GoogleSheets {
       if (!ad) {
         throw new ApiException2(202, "TeamDrive must be set to a valid team drive Id when ListResourcesScope is set to 2.");
       }
-      ab = new FacebookUrlEncoder();
-      ac = new FacebookUrlEncoder();
+      ab = new StringHolder();
+      ac = new StringHolder();
       ac.K(aa ? filesPageToken.W() : folderPageToken.W());
       SetParam(requestParams, "supportsTeamDrives", "true");
       GetCorpora(listResourcesScope, ab);
@@ -1544,7 +1544,7 @@ namespace GoogleSheets {
     }
 
     private void ParsePermissions() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K("/json/permissions");
       this.SetXPath(aa.W());
       int ab = this.GetXChildren().g();
@@ -1591,7 +1591,7 @@ namespace GoogleSheets {
     }
 
     private void ParseFiles(bool aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/json/files");
       this.SetXPath(ab.W());
       int ac = this.GetXChildren().g();
@@ -1616,7 +1616,7 @@ namespace GoogleSheets {
     }
 
     private void ReadFile(string aa, FileResource ab) {
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       StringList ad;
       int ae, af;
       bool ag = !(ChildExists(aa, "/viewersCanCopyContent"));
@@ -1674,7 +1674,7 @@ namespace GoogleSheets {
       }
       ag = !(ChildExists(aa, "/parents"));
       if (!ag) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K(aa);
         ac.j("/parents");
         ad = new StringList();
@@ -1716,7 +1716,7 @@ namespace GoogleSheets {
     }
 
     private void ParseTeamDrives() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K("/json/teamDrives");
       this.SetXPath(aa.W());
       int ab = this.GetXChildren().g();
@@ -1735,11 +1735,11 @@ namespace GoogleSheets {
     }
 
     private void ReadTeamDrive(string aa, TeamDriveResource ab) {
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       bool ae = !(ChildExists(aa, "/capabilities"));
       if (!ae) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K(aa);
         ac.j("/capabilities");
         ad = 0;
@@ -1817,9 +1817,9 @@ namespace GoogleSheets {
     }
 
     private void StartResumableSession(long aa, string ab, string ac) {
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
-      FacebookUrlEncoder ae = new FacebookUrlEncoder();
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder ad = new StringHolder();
+      StringHolder ae = new StringHolder();
+      StringHolder af = new StringHolder();
       af.K(co());
       ae.K(co());
       int ag;
@@ -1871,12 +1871,12 @@ namespace GoogleSheets {
 
     private void UploadResource(string aa, string ab, FileResource ac, bool ad) {
       this.CheckLocalFileReadable();
-      FacebookUrlEncoder ae = new FacebookUrlEncoder();
+      StringHolder ae = new StringHolder();
       bool af = false;
       long ag = GetUploadLength();
-      FacebookUrlEncoder ah, ai;
+      StringHolder ah, ai;
       int aj;
-      FacebookUrlEncoder ak;
+      StringHolder ak;
       bool al = ag <= 0 && uploadStream == null || encryptionPassword.s() <= 0 && encryptionKey.s() <= 0 && !(encryptionIv.s() > 0);
       if (!al) {
         this.CreateTempFile(ae);
@@ -1884,8 +1884,8 @@ namespace GoogleSheets {
         af = true;
         ag = GetFileLength(ae.W());
       }
-      ah = new FacebookUrlEncoder();
-      ai = new FacebookUrlEncoder();
+      ah = new StringHolder();
+      ai = new StringHolder();
       aj = cb();
       try {
         ah.K(lm());
@@ -1901,7 +1901,7 @@ namespace GoogleSheets {
         }
         al = !(ag == 0);
         if (!al) {
-          ak = new FacebookUrlEncoder();
+          ak = new StringHolder();
           ak.K("/drive/v3/files");
           al = !(ad);
           if (!al) {
@@ -1944,7 +1944,7 @@ namespace GoogleSheets {
     }
 
     private void SetTrashed(string aa, bool ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K("/drive/v3/files");
       ac.q('/');
       ac.Nd(aa);
@@ -1957,8 +1957,8 @@ namespace GoogleSheets {
       SendRequest(ac.W(), 7, requestWriter.GetBufferedText());
     }
 
-    private void ResolveExportFormat(FacebookUrlEncoder aa, FacebookUrlEncoder ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+    private void ResolveExportFormat(StringHolder aa, StringHolder ab) {
+      StringHolder ac = new StringHolder();
       int ad;
       bool ae = !(aa.d("application/vnd.google-apps.document"));
       if (!ae) {
@@ -2388,7 +2388,7 @@ namespace GoogleSheets {
 
     private void ProcessEncryption(string aa, bool ab, byte[] ac, int ad, IStream ae) {
       HttpRequestWriter af = new HttpRequestWriter(null, dny);
-      FacebookUrlEncoder ag, ah;
+      StringHolder ag, ah;
       bool ai = !(ab);
       if (!ai) {
         ai = !(ae != null);
@@ -2422,8 +2422,8 @@ namespace GoogleSheets {
         af.Ol(this.GetEncryptionPassword());
       }
       else {
-        ag = new FacebookUrlEncoder();
-        ah = new FacebookUrlEncoder();
+        ag = new StringHolder();
+        ah = new StringHolder();
         DecodeBytes(encryptionIv.I(), ag);
         DecodeBytes(encryptionKey.I(), ah);
         af.O(ag.I());
@@ -2443,7 +2443,7 @@ namespace GoogleSheets {
       af.Oa(false);
     }
 
-    private int DecodeBytes(byte[] aa, FacebookUrlEncoder ab) {
+    private int DecodeBytes(byte[] aa, StringHolder ab) {
       int i = 0;
       Deflater j = new Deflater(null, new object());
       j.q(false);
@@ -2461,9 +2461,9 @@ namespace GoogleSheets {
     }
 
     private SymmetricDecryptor CreateDecryptor() {
-      FacebookUrlEncoder i = new FacebookUrlEncoder();
-      FacebookUrlEncoder j;
-      j = new FacebookUrlEncoder();
+      StringHolder i = new StringHolder();
+      StringHolder j;
+      j = new StringHolder();
       DeriveKeyAndIv(i, j);
       SymmetricDecryptor k;
       bool ad = !(encryptionAlgorithm == 0);
@@ -2530,7 +2530,7 @@ namespace GoogleSheets {
       return k;
     }
 
-    private void DeriveKeyAndIv(FacebookUrlEncoder aa, FacebookUrlEncoder ab) {
+    private void DeriveKeyAndIv(StringHolder aa, StringHolder ab) {
       KeyDerivation i = new KeyDerivation();
       byte[] j = null;
       byte[] ad = null;
@@ -2620,7 +2620,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void CreateTempFile(FacebookUrlEncoder aa) {
+    private void CreateTempFile(StringHolder aa) {
       LocalFile i = null;
       string j = "";
       i = LocalFile.O(tempPath.W());
@@ -2753,7 +2753,7 @@ namespace GoogleSheets {
     }
 
     private bool ReadBool() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K(this.GetXText());
       aa.m();
       bool ab = aa.d("true");
@@ -2761,14 +2761,14 @@ namespace GoogleSheets {
     }
 
     private long ReadLong() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K(this.GetXText());
       long ab = aa.g();
       return ab;
     }
 
     private void SelectIndexed(string aa, int ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K(aa);
       ac.j("/[");
       ac.E(ab);
@@ -2782,7 +2782,7 @@ namespace GoogleSheets {
     }
 
     private bool ChildExists(string aa, string ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K(aa);
       ac.j(ab);
       bool ad = responseReader.MatchesPattern(ac.W());
@@ -2823,7 +2823,7 @@ namespace GoogleSheets {
     }
 
     private void SetContentRangeHeaders(long aa, string ab, long ac, long ad, long ae) {
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder af = new StringHolder();
       af.K("Content-Length: ");
       af.t(aa);
       af.j("\r\nContent-Range: bytes ");
@@ -2838,12 +2838,12 @@ namespace GoogleSheets {
     }
 
     private void MergeQueryFilters() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       int ab = requestParams.g() - 1;
       DraftState ac;
       int ad;
       DraftState ae;
-      FacebookUrlEncoder af;
+      StringHolder af;
       bool ag;
       while (ab >= 0) {
         ac = ((DraftState)(requestParams.p(ab)));
@@ -2879,7 +2879,7 @@ namespace GoogleSheets {
             ag = A(ac.GetSecondaryText()) <= 0;
             if (!ag) {
               ae = ((DraftState)(requestParams.p(ad)));
-              af = new FacebookUrlEncoder();
+              af = new StringHolder();
               af.q('(');
               af.j(ae.GetSecondaryText());
               af.j(") and (");
@@ -2897,9 +2897,9 @@ namespace GoogleSheets {
       }
     }
 
-    private void BuildUrl(string aa, FacebookUrlEncoder ab) {
+    private void BuildUrl(string aa, StringHolder ab) {
       this.MergeQueryFilters();
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       bool ad;
       int ae;
       DraftState af;
@@ -2916,7 +2916,7 @@ namespace GoogleSheets {
       }
       ab.j(aa);
       ab.h();
-      ac = new FacebookUrlEncoder();
+      ac = new StringHolder();
       ad = false;
       for (ae = 0; ae < requestParams.g(); ae++) {
         af = ((DraftState)(requestParams.p(ae)));
@@ -2952,7 +2952,7 @@ namespace GoogleSheets {
     }
 
     private void SendData(string aa, int ab, byte[] ac, int ad, bool ae) {
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder af = new StringHolder();
       try {
         BuildUrl(aa, af);
         this.Ew(af.W());
@@ -2971,7 +2971,7 @@ namespace GoogleSheets {
 
     private void ExecuteRequest(int aa, bool ab) {
       ApiException2 ac = null;
-      FacebookUrlEncoder ae;
+      StringHolder ae;
       bool af;
       try {
         try {
@@ -2989,7 +2989,7 @@ namespace GoogleSheets {
       finally {
         this.tM("");
       }
-      ae = new FacebookUrlEncoder();
+      ae = new StringHolder();
       af = !(ac != null);
       if (!af) {
         GetResponseText(ae);
@@ -3021,7 +3021,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void ParseResponse(FacebookUrlEncoder aa) {
+    private void ParseResponse(StringHolder aa) {
       this.ResetResponseReader();
       bool ab = !(aa.s() == 0);
       if (!ab) {
@@ -3033,8 +3033,8 @@ namespace GoogleSheets {
       }
     }
 
-    private void ThrowApiError(FacebookUrlEncoder aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+    private void ThrowApiError(StringHolder aa) {
+      StringHolder ab = new StringHolder();
       this.ResetResponseReader();
       try {
         responseReader.SetOutputName(aa.W());
@@ -3060,8 +3060,8 @@ namespace GoogleSheets {
     }
 
     private int ReadResumeOffset() {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
+      StringHolder ac = new StringHolder();
       ac.K(cQ());
       int ad;
       bool af = !(ac.z("308") > 0);
@@ -3083,7 +3083,7 @@ namespace GoogleSheets {
       return 605;
     }
 
-    private void GetResponseText(FacebookUrlEncoder aa) {
+    private void GetResponseText(StringHolder aa) {
       byte[] ab = cg();
       bool ac = !(BomMatcher.I(ab, utf8Bom));
       if (!ac) {
@@ -3113,7 +3113,7 @@ namespace GoogleSheets {
     }
 
     private void SetParam(ItemList aa, string ab, int ac) {
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+      StringHolder ad = new StringHolder();
       ad.E(ac);
       SetParam(aa, ab, ad.W());
     }
@@ -3146,7 +3146,7 @@ namespace GoogleSheets {
 
     private void SplitValues(string aa, string ab, StringList ac, bool ad, bool ae, bool af) {
       StringTokenizer ag;
-      FacebookUrlEncoder ah;
+      StringHolder ah;
       bool ai = !(A(aa) == 0);
       if (!ai) {
       }
@@ -3154,7 +3154,7 @@ namespace GoogleSheets {
         ag = new StringTokenizer(aa, ab, false);
         ag.L(!ae);
         ac.K();
-        ah = new FacebookUrlEncoder();
+        ah = new StringHolder();
         while (ag.K()) {
           ah.K(ag.R());
           ai = !(ad);
@@ -3176,7 +3176,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void JoinList(StringList aa, string ab, FacebookUrlEncoder ac) {
+    private void JoinList(StringList aa, string ab, StringHolder ac) {
       int ad;
       bool ae = !(aa.C() == 0);
       if (!ae) {
@@ -3203,7 +3203,7 @@ namespace GoogleSheets {
        }
     }
 
-    private void AppendRawRequest(FacebookUrlEncoder aa) {
+    private void AppendRawRequest(StringHolder aa) {
       bool ad = lX();
       if (!ad) {
         throw new ApiException2(631, "You must set TransferredRequest to On first.");
@@ -3211,7 +3211,7 @@ namespace GoogleSheets {
       aa.j((base.J != null ? TextCodec.Ro(base.J) : "") + TextCodec.Ro(dsy.E()));
     }
 
-    private void AppendRawResponse(FacebookUrlEncoder aa) {
+    private void AppendRawResponse(StringHolder aa) {
       bool ab = lX();
       if (!ab) {
         throw new ApiException2(631, "You must set TransferredRequest to On first.");

@@ -99,7 +99,7 @@ namespace GoogleSheets
         public string FormatNumber(string value)
         {
             buffer.Length = 0;
-            FacebookUrlEncoder number = new FacebookUrlEncoder();
+            StringHolder number = new StringHolder();
             number.K(value);
             number.F();
             // When s() returns zero, the value from W() is returned as is.

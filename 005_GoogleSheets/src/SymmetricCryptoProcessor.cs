@@ -30,31 +30,31 @@ namespace GoogleSheets
 		private bool reserved;
 
 		private int ivLength;
-		protected internal FacebookUrlEncoder Iv = new FacebookUrlEncoder();
-		protected internal FacebookUrlEncoder activeIv = new FacebookUrlEncoder();
-		private FacebookUrlEncoder key = new FacebookUrlEncoder();
-		private FacebookUrlEncoder inputData = new FacebookUrlEncoder();
-		private FacebookUrlEncoder outputData = new FacebookUrlEncoder();
-		private FacebookUrlEncoder inputFile = new FacebookUrlEncoder();
-		private FacebookUrlEncoder outputFile = new FacebookUrlEncoder();
-		private FacebookUrlEncoder keyPassword = new FacebookUrlEncoder();
+		protected internal StringHolder Iv = new StringHolder();
+		protected internal StringHolder activeIv = new StringHolder();
+		private StringHolder key = new StringHolder();
+		private StringHolder inputData = new StringHolder();
+		private StringHolder outputData = new StringHolder();
+		private StringHolder inputFile = new StringHolder();
+		private StringHolder outputFile = new StringHolder();
+		private StringHolder keyPassword = new StringHolder();
 		private IStream inputStream = null;
 		private IStream outputStream = null;
 		private ByteBuffer outputBuffer = new ByteBuffer();
 		private ByteBuffer pendingBuffer = new ByteBuffer();
 		private int variant = 0;
-		private FacebookUrlEncoder additionalAuthDataBytes = new FacebookUrlEncoder();
-		private FacebookUrlEncoder authTagBytes = new FacebookUrlEncoder();
-		private FacebookUrlEncoder additionalAuthDataHex = new FacebookUrlEncoder();
-		private FacebookUrlEncoder authTagHex = new FacebookUrlEncoder();
-		private FacebookUrlEncoder lastKey = new FacebookUrlEncoder();
+		private StringHolder additionalAuthDataBytes = new StringHolder();
+		private StringHolder authTagBytes = new StringHolder();
+		private StringHolder additionalAuthDataHex = new StringHolder();
+		private StringHolder authTagHex = new StringHolder();
+		private StringHolder lastKey = new StringHolder();
 		private IProgressListener listener = null;
 		private bool closeInput = false;
 		private bool closeOutput = false;
 		private bool closeInputAfter = true;
 		private bool closeOutputAfter = true;
-		private FacebookUrlEncoder keyPasswordAlgorithm = new FacebookUrlEncoder();
-		private FacebookUrlEncoder keyPasswordSalt = new FacebookUrlEncoder();
+		private StringHolder keyPasswordAlgorithm = new StringHolder();
+		private StringHolder keyPasswordSalt = new StringHolder();
 		public SymmetricCryptoProcessor(object progressListener, object owner, int algorithm) : base(owner)
 		{
 			bool flag = !(progressListener is IProgressListener);
@@ -841,7 +841,7 @@ namespace GoogleSheets
 					byte[] derivedKey = new byte[keyLength];
 					byte[] derivedIv = new byte[ivSize];
 					ValidateKeyPasswordAlgorithm();
-					FacebookUrlEncoder algorithmName = new FacebookUrlEncoder();
+					StringHolder algorithmName = new StringHolder();
 					algorithmName.K(keyPasswordAlgorithm.W());
 					algorithmName.F("-", "");
 					algorithmName.F("_", "");
@@ -863,7 +863,7 @@ namespace GoogleSheets
 						}
 					}
 
-					FacebookUrlEncoder salt = new FacebookUrlEncoder();
+					StringHolder salt = new StringHolder();
 					flag = keyPasswordSalt.s() < 2 || !BufferUtil.C(keyPasswordSalt.Nq(0)) || !BufferUtil.C(keyPasswordSalt.Nq(1));
 					if (!flag)
 					{
@@ -1221,7 +1221,7 @@ namespace GoogleSheets
 		{
 			byte[] buffer = new byte[262144];
 			int read = 0;
-			FacebookUrlEncoder encoded = new FacebookUrlEncoder();
+			StringHolder encoded = new StringHolder();
 			OpenStreams();
 			try
 			{
@@ -1370,7 +1370,7 @@ namespace GoogleSheets
 		}
 		private void ValidateKeyPasswordAlgorithm()
 		{
-			FacebookUrlEncoder name = new FacebookUrlEncoder();
+			StringHolder name = new StringHolder();
 			name.K(keyPasswordAlgorithm.W());
 			name.m();
 			bool flag = name.z("hmac") != 0 || (name.z("ripemd160") < 0 && name.z("sha1") < 0 && name.z("md5") < 0 && name.z("sha224") < 0 && name.z("sha256") < 0 && name.z("sha384") < 0 && name.z("sha512") < 0);
@@ -1510,7 +1510,7 @@ namespace GoogleSheets
 					flag = (keyPasswordAlgorithm.R("HMAC-SHA1") || keyPasswordAlgorithm.R("HMAC-SHA256") || keyPasswordAlgorithm.R("HMAC-SHA384") || keyPasswordAlgorithm.R("HMAC-SHA512") || keyPasswordAlgorithm.R("SHA1"));
 					if (!flag)
 					{
-						FacebookUrlEncoder message = new FacebookUrlEncoder();
+						StringHolder message = new StringHolder();
 						message.s("The KeyPasswordAlgorithm %s is not supported in FIPS compliant mode. The supported KeyPasswordAlgorithm are: ", new object[]
 							{
 								keyPasswordAlgorithm.W()

@@ -962,7 +962,7 @@ namespace GoogleSheets
 			String response;
 			DigestAuthenticator digest;
 			String challenge, token, spn;
-			FacebookUrlEncoder encoder;
+			StringHolder encoder;
 			this.OnLog(2, "Authenticating using " + method + ".");
 			if (TextCodec.EqualsIgnoreCase(method, "SASL/PLAIN"))
 			{
@@ -1022,7 +1022,7 @@ namespace GoogleSheets
 			else if (TextCodec.EqualsIgnoreCase(method, "SASL/X-FACEBOOK-PLATFORM"))
 			{
 				this.SendAndWaitFor("<auth xmlns='urn:ietf:params:xml:ns:xmpp-sasl' mechanism='X-FACEBOOK-PLATFORM'/>", "challenge", "urn:ietf:params:xml:ns:xmpp-sasl", false);
-				encoder = new FacebookUrlEncoder();
+				encoder = new StringHolder();
 				encoder.Load(TextCodec.Decode(1, this.stanzaXml.GetText()));
 				encoder.SetSeparator('&');
 				encoder.AppendChar('&');

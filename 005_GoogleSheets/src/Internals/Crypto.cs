@@ -118,9 +118,9 @@ namespace GoogleSheets {
 	/// <summary>Byte and hex helpers of the crypto component.</summary>
 	internal static class BufferUtil {
 		/// <summary>Hex text decoded into the holder's bytes.</summary>
-		public static void u(string hex, FacebookUrlEncoder holder) { holder.u(Concat(holder.I(), TextCodec.Undo(8, System.Text.Encoding.ASCII.GetBytes(hex ?? "")))); }
+		public static void u(string hex, StringHolder holder) { holder.u(Concat(holder.I(), TextCodec.Undo(8, System.Text.Encoding.ASCII.GetBytes(hex ?? "")))); }
 		/// <summary>The first count bytes as hex text added to the holder.</summary>
-		public static void d(byte[] bytes, int count, FacebookUrlEncoder holder) {
+		public static void d(byte[] bytes, int count, StringHolder holder) {
 			byte[] part = new byte[count];
 			Array.Copy(bytes, part, count);
 			holder.j(TextCodec.Ro(TextCodec.g(8, part)));
@@ -132,7 +132,7 @@ namespace GoogleSheets {
 			return true;
 		}
 		/// <summary>Hex text given as bytes decoded into the holder (replacing what it held).</summary>
-		public static void R(byte[] bytes, int offset, int count, FacebookUrlEncoder holder) {
+		public static void R(byte[] bytes, int offset, int count, StringHolder holder) {
 			byte[] hex = new byte[count];
 			Array.Copy(bytes, offset, hex, 0, count);
 			holder.u(TextCodec.Undo(8, hex));
@@ -141,7 +141,7 @@ namespace GoogleSheets {
 		public static bool O(string path) { return File.Exists(path); }
 		public static long n(string path) { return new FileInfo(path).Length; }
 		/// <summary>Fills the holder with so many random bytes (a fresh IV).</summary>
-		public static void B(FacebookUrlEncoder holder, int size) {
+		public static void B(StringHolder holder, int size) {
 			byte[] random = new byte[size];
 			using (RandomNumberGenerator generator = RandomNumberGenerator.Create()) generator.GetBytes(random);
 			holder.u(random);

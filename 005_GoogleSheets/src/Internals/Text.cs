@@ -28,10 +28,10 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// A string that callers set and read back (not an encoder): K sets, W reads, F trims, s is the
+	/// A string that callers set and read back: K sets, W reads, F trims, s is the
 	/// length, Nq the character at an index, NK the rest from an index.
 	/// </summary>
-	public class FacebookUrlEncoder {
+	public class StringHolder {
 		private string value = "";
 
 		public void K(string value) { this.value = value ?? ""; }
@@ -73,7 +73,7 @@ namespace GoogleSheets {
 		public bool R(string text) { return string.Equals(value, text, StringComparison.OrdinalIgnoreCase); }
 		public bool g(byte[] bytes, int length) { return value == Latin1(bytes, length); }
 		public void F(string oldText, string newText) { value = value.Replace(oldText, newText); }
-		public void Nh(FacebookUrlEncoder other) { value = other.value; }
+		public void Nh(StringHolder other) { value = other.value; }
 		public void Nm(int length) { value = value.Length >= length ? value.Substring(0, length) : value.PadRight(length, '\0'); }
 		public void s(string format, object[] values) {
 			StringBuilder text = new StringBuilder();
