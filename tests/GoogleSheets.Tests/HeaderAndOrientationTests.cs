@@ -7,9 +7,9 @@ using Xunit;
 
 namespace GoogleSheets.Tests {
 	/// <summary>
-	/// Cases of the mends of issue 47 (second half of 005's files), each failing without its mend.
+	/// Column names from a header row with repeated names, and LIMIT when the records are a sheet's columns.
 	/// </summary>
-	public class MendTestsB {
+	public class HeaderAndOrientationTests {
 		private const string Id = DriveTests.Id;
 
 		/// <summary>A header naming a column like the name a later duplicate would get (Name, Name1, Name) keeps every column: the second Name becomes name2.</summary>

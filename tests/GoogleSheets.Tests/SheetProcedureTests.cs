@@ -6,7 +6,7 @@ namespace GoogleSheets.Tests {
 	/// Ranges, and the sheet procedures (AddSheet, FormatRange) against the local service reached as
 	/// the proxy: each sends the batchUpdate request its inputs give.
 	/// </summary>
-	public class MendTestsA {
+	public class SheetProcedureTests {
 		private const string Id = DriveTests.Id;
 
 		private static string Respond(string target) {
