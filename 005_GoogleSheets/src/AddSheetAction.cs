@@ -19,7 +19,7 @@ namespace GoogleSheets {
 		 public void Execute(IRequestContext olEContext) 	{ //main 
          // Kept so OnResponse can write the result back to the same context.
          OlEobj_caller = olEContext;
-		 JsonWriter ojDcxt = olEContext.lo();
+		 Item ojDcxt = olEContext.lo();
 
          ErrorContext.az(olEContext.lG(), ojDcxt, false);
 
@@ -110,7 +110,7 @@ namespace GoogleSheets {
          olEContext.xV(new ResultStep(), ojDcxt, this);
       }
 
-      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+      public void OnResponse(Item oDResultOfFirstNode) {
          // Clears whatever output the call produced, so only the Success flag is returned.
          OlEobj_caller.lM().HJ("*");
          OlEobj_caller.ar("Success", "true");

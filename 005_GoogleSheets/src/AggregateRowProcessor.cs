@@ -34,7 +34,7 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			for (int nIndex = 0; nIndex < aggregateColumns.m(); nIndex++)
 			{

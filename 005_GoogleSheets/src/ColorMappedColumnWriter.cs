@@ -13,7 +13,7 @@ namespace GoogleSheets
             colorColumns = dictionary;
         }
 
-        protected internal override void AppendCells(JsonWriter row, ObjectList cells) {
+        protected internal override void AppendCells(Item row, ObjectList cells) {
             Int32 counter = 0;
             string path, formattedValue;
             string[] values = ErrorContext.aw(row.HM("values.*.formattedValue"));
@@ -36,7 +36,7 @@ namespace GoogleSheets
         /// Scales the 0-1 fractions to 0-255 and cuts off the decimals, so 0.5 gives 127. A missing
         /// channel counts as 0.
         /// </summary>
-        private string GetBackgroundColor(JsonWriter row, Int32 counter) {
+        private string GetBackgroundColor(Item row, Int32 counter) {
             string fieldDesc = "values." + counter + ".effectiveformat.backgroundcolor.";
             double red = (255 * ErrorContext.YU(row.Hr(fieldDesc + "red"), 0.0));
             double green = (255 * ErrorContext.YU(row.Hr(fieldDesc + "green"), 0.0));

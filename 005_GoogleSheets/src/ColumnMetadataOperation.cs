@@ -10,7 +10,7 @@ namespace GoogleSheets {
 		protected internal ExpressionList<ColumnDescriptor> columns=new ExpressionList<ColumnDescriptor>();
 		protected internal bool includeCustomFields;
 		public abstract void BuildRequest();
-		public abstract void ProcessRow(JsonWriter row);
+		public abstract void ProcessRow(Item row);
 		public string GetTag() {
 			string tag=null;
 			return tag;
@@ -47,11 +47,11 @@ namespace GoogleSheets {
 			if(!ErrorContext.fY(schemaFile)) {
 				try {
 					MetadataReader reader=new MetadataReader(((OperationContext)this).u,null);
-					System.Collections.Generic.IList<JsonWriter> rows=reader.R(reader.A(schemaFile));
-					System.Collections.Generic.IEnumerator<JsonWriter> rowEnumerator=rows.GetEnumerator();
+					System.Collections.Generic.IList<Item> rows=reader.R(reader.A(schemaFile));
+					System.Collections.Generic.IEnumerator<Item> rowEnumerator=rows.GetEnumerator();
 					try {
 						while(rowEnumerator.MoveNext()) {
-							JsonWriter row=rowEnumerator.Current;
+							Item row=rowEnumerator.Current;
 							string type=row.Hr("info:type");
 							// Only columns of type data or input are kept.
 							if(type!=null&&(StringHelper.K(type,"data")||StringHelper.K(type,"input"))) {
@@ -73,7 +73,7 @@ namespace GoogleSheets {
 		/// Several flags map under different names, e.g. info:required sets IsSearchable; keep
 		/// these pairings in line with WriteColumnAttributes.
 		/// </summary>
-		public virtual ColumnDescriptor ReadColumnInfo(JsonWriter row,ColumnDescriptor column) {
+		public virtual ColumnDescriptor ReadColumnInfo(Item row,ColumnDescriptor column) {
 			column.IsKey=ErrorContext.Ys(row.Hr("info:iskey"),false);
 			column.DataType=ErrorContext.YI(row.Hr("info:datatype"),"string");
 			column.Format=ErrorContext.YI(row.Hr("info:description"),"");

@@ -23,7 +23,7 @@ namespace GoogleSheets
             }
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
             foreach (string text in this.dateColumns)
             {

@@ -19,7 +19,7 @@ namespace GoogleSheets
             columnCount = ErrorContext.YD(olEContext.HY("transform:colcount"), -1) + 1;
             showEmptyRows = ErrorContext.Ys(olEContext.HY("ShowEmptyRows"), false);
         }
-        public override void ProcessRow(JsonWriter row) {
+        public override void ProcessRow(Item row) {
             ObjectList cells = new ObjectList();
             // The row number is written twice, filling the two leading positions used for key and
             // row reference.
@@ -37,7 +37,7 @@ namespace GoogleSheets
             row.bc(cells);
         }
 
-        protected internal virtual void AppendCells(JsonWriter row, ObjectList cells) {
+        protected internal virtual void AppendCells(Item row, ObjectList cells) {
             // The first field is either one string or a list of strings; empty strings become
             // emptyValue.
             Object value = row.HY()[0];

@@ -2,7 +2,7 @@ using System;
 
 namespace GoogleSheets {
 	internal class OAuthOperation : SheetsOperation {
-		protected internal override void PrepareRequest(JsonWriter request) {
+		protected internal override void PrepareRequest(Item request) {
 			// Option values such as AuthMode, ApprovalPrompt, ResponseType and AccessType are
 			// upper-cased before they are copied into the lower-case request keys.
 			bool missing = ErrorContext.fY(request.Hr("AuthMode"));
@@ -53,7 +53,7 @@ namespace GoogleSheets {
 		/// Token response fields are copied to the connection property names, and the prefixed raw
 		/// copies are removed.
 		/// </summary>
-		protected internal override void PrepareRecord(JsonWriter record) {
+		protected internal override void PrepareRecord(Item record) {
 			bool missing = ErrorContext.fY(record.Hr("authtoken"));
 			if (!missing) {
 				record.YT("OAuthAccessToken", record.Hr("authtoken"));
@@ -259,7 +259,7 @@ namespace GoogleSheets {
 		/// 3 of row id 5 is C5. Otherwise the id gives the column letter and the column ordinal
 		/// gives the row.
 		/// </summary>
-		public override void HandleRows(JsonWriter[] rows) {
+		public override void HandleRows(Item[] rows) {
 			string orientation = dbf.Hr("Orientation");
 			BatchBuilder batch = new BatchBuilder();
 			batch.h("/json/includeValuesInResponse", "true", CategoryCatalog<CategoryKind>.y);
@@ -268,8 +268,8 @@ namespace GoogleSheets {
 			batch.h("/json/responseDateTimeRenderOption", dbf.Hr("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values:batchUpdate";
 			int index = 0;
-			foreach (JsonWriter row in rows) {
-				JsonWriter parameters = ApiRequestFactory.K();
+			foreach (Item row in rows) {
+				Item parameters = ApiRequestFactory.K();
 				ConnectionHelpers.CopyParameters(row, parameters);
 				SheetsConnection.RecordErrors(parameters, this.updateRows);
 				string[] columns = ErrorContext.aw(row.HP());
@@ -301,10 +301,10 @@ namespace GoogleSheets {
 			dbf.YT("header", "false");
 		}
 
-		public override void PatchRow(JsonWriter row) {
+		public override void PatchRow(Item row) {
 		}
 
-		public override void FlushRows(JsonWriter row) {
+		public override void FlushRows(Item row) {
 			U.Add(row);
 		}
 	}

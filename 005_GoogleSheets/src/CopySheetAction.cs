@@ -17,7 +17,7 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEContext) 	{ //main 
             OlEobj_caller = olEContext;
-			JsonWriter ojDcxt = olEContext.lo();
+			Item ojDcxt = olEContext.lo();
 
 			ErrorContext.az(olEContext.lG(), ojDcxt, false);
 
@@ -42,9 +42,9 @@ namespace GoogleSheets {
 
 
             // Invoke the API 
-            JsonWriter[] nodes = OlEobj_caller.ao(new ResultStep(), ojDcxt);
+            Item[] nodes = OlEobj_caller.ao(new ResultStep(), ojDcxt);
 
-            JsonWriter tempXojC = OlEobj_caller.lo();
+            Item tempXojC = OlEobj_caller.lo();
 
 
             // Set the values to return

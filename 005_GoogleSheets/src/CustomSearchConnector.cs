@@ -38,7 +38,7 @@ namespace GoogleSheets
 		public void AdvancePage(IRequestContext context)
 		{
 			this.pageCount++;
-			JsonWriter row = context.lM();
+			Item row = context.lM();
 			// After an error page, a "message" field in the row is rethrown as a 500 with that
 			// message. Without a message, a generic 500 is thrown instead.
 			bool flag = !ClosedMetadataError || ErrorContext.fY(row.Yk("message", 0));
@@ -316,9 +316,9 @@ namespace GoogleSheets
 			return description;
 		}
 
-		public void OnResponseReceived(JsonWriter row) { }
+		public void OnResponseReceived(Item row) { }
 
-		public void OnResultsQueued(ExpressionList<JsonWriter> results) { }
+		public void OnResultsQueued(ExpressionList<Item> results) { }
 
 		//Needed Attributes for Paging.
 		private long limitVar = -1;

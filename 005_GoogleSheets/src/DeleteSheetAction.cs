@@ -14,7 +14,7 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEcontext) 	{ //main 
             OlE_caller = olEcontext;
-			JsonWriter ojDcxt = olEcontext.lo();
+			Item ojDcxt = olEcontext.lo();
 
 			ErrorContext.az(olEcontext.lG(), ojDcxt, false);
 
@@ -53,7 +53,7 @@ namespace GoogleSheets {
       /// <summary>
       /// Clears the returned data and reports only Success=true.
       /// </summary>
-      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+      public void OnResponse(Item oDResultOfFirstNode) {
             OlE_caller.lM().HJ("*");
             OlE_caller.ar("Success", "true");
             OlE_caller.le();

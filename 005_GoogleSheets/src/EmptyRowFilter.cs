@@ -18,13 +18,13 @@ namespace GoogleSheets
 			this.showEmptyRows = ErrorContext.Ys(a.HY("showemptyrows"), false);
 		}
 
-		public override void OnRow(JsonWriter a)
+		public override void OnRow(Item a)
 		{
 			// Each row overwrites the flag, so it reflects only the latest row.
 			this.hasEmptyRows = a.HP().Length == 0;
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 		}
 

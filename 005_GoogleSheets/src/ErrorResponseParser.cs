@@ -130,7 +130,7 @@ namespace GoogleSheets
     /// </summary>
     private void ParseSettings(IRequestContext context)
     {
-      JsonWriter settings = context.lG();
+      Item settings = context.lG();
       if (0 < settings.HG("errormessagepath")) {
 		  this.MessagePaths = new StringList2<string>();
 		for (int i = 0; i < settings.HG("errormessagepath"); i++) {

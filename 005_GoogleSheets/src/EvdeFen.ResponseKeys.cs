@@ -233,9 +233,9 @@ namespace GoogleSheets
         filters = new KeyIndexMap<string, FilterEntry>();
 
         //We have found identifiable information from a pre-configured Table collection.
-        JsonWriter[] rows = base.u.v().p(base.M);
+        Item[] rows = base.u.v().p(base.M);
 
-        foreach (JsonWriter row in rows)
+        foreach (Item row in rows)
         {
           string[] keys = row.HP(); //[Keys]
 
@@ -466,21 +466,21 @@ namespace GoogleSheets
     /// <summary>
     /// Builds the query string for reads. The key parameter is appended only when an APIKey is set.
     /// </summary>
-    public static string BuildReadQueryString(JsonWriter request) //Data options for retrieving from a file.
+    public static string BuildReadQueryString(Item request) //Data options for retrieving from a file.
     {
       string query = "valueRenderOption=" + request.Hr("ValueRenderOption") + "&dateTimeRenderOption=" + request.Hr("DateTimeRenderOption")
       + "&majorDimension=" + request.Hr("Orientation") + "&prettyPrint=false" + BuildKeyParameter(request);
       return query;
     }
 
-    public static string BuildWriteQueryString(JsonWriter request)
+    public static string BuildWriteQueryString(Item request)
     {
       string query = "valueInputOption=" + request.Hr("ValueInputOption") + "&responseValueRenderOption=" + request.Hr("ValueRenderOption") + "&responseDateTimeRenderOption=" + request.Hr("DateTimeRenderOption")
       + "&includeValuesInResponse=True" + BuildKeyParameter(request); //To be used in Insert and Update.
       return query;
     }
 
-    private static string BuildKeyParameter(JsonWriter request)
+    private static string BuildKeyParameter(Item request)
     {
       // An empty API key leaves out the &key parameter altogether rather than sending it blank.
       string parameter = ErrorContext.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
@@ -538,7 +538,7 @@ namespace GoogleSheets
     /// When AutoAdjustRange is on and the target cell falls outside the sheet's current size, asks
     /// the service to grow the sheet.
     /// </summary>
-    protected internal void ExpandRangeIfNeeded(JsonWriter row, string columnName)
+    protected internal void ExpandRangeIfNeeded(Item row, string columnName)
     {
       string orientation = dbf.Hr("Orientation");
 
@@ -567,7 +567,7 @@ namespace GoogleSheets
     /// Marks a result row as successful only when it has no "message" field, then adds it to the
     /// results.
     /// </summary>
-    protected internal static void RecordErrors(JsonWriter row, StringList2<JsonWriter> results)
+    protected internal static void RecordErrors(Item row, StringList2<Item> results)
     {
       //Success/Failure
       row.YT("ErrorMessage", row.Hr("message")); //Message will be null if there is no error.

@@ -17,7 +17,7 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEContext) 	{ //main 
             this.olEContext = olEContext;
-            JsonWriter ojDCxt = olEContext.lo();
+            Item ojDCxt = olEContext.lo();
 
             ErrorContext.az(olEContext.lG(), ojDCxt, false);
 
@@ -104,7 +104,7 @@ namespace GoogleSheets {
          }
       
 
-      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+      public void OnResponse(Item oDResultOfFirstNode) {
             this.olEContext.lM().HJ("*");
             this.olEContext.ar("Success", "true");
             this.olEContext.le();

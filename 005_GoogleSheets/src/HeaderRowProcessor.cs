@@ -35,7 +35,7 @@ namespace GoogleSheets
 			this.respectCase = ErrorContext.Ys(a.HY("transform:respectcase"), false);
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			// The header is built only while the map is empty, so only the first row names the
 			// columns.

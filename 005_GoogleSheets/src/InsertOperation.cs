@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	/// </summary>
 	internal abstract class InsertOperation :SheetsConnection,IDescribed,IApiMethod,IWriter{
 		internal static char[] Delimiters;
-		protected internal StringList2<JsonWriter> pendingRows=new StringList2<JsonWriter>();
+		protected internal StringList2<Item> pendingRows=new StringList2<Item>();
 		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
 		protected internal ResultInfoReader rowSource;
 		protected internal string tableName;
@@ -28,7 +28,7 @@ namespace GoogleSheets {
 			if(source!=null) {
 				tableName=source.GetTableName();
 				rowSource=((OperationContext)this).u.v();
-				JsonWriter[] rows;
+				Item[] rows;
 				try {
 					// An empty source table name gives null rows rather than a lookup.
 					rows=ErrorContext.fY(tableName)?null:rowSource.p(tableName);
@@ -70,18 +70,18 @@ namespace GoogleSheets {
 			return null;
 		}
 
-		public virtual void HandleRows(JsonWriter[] rows) {
+		public virtual void HandleRows(Item[] rows) {
 			throw new ApiException("Generic Insert","You must override this method.");
 		}
 
-		public virtual void InsertRow(JsonWriter row) {
+		public virtual void InsertRow(Item row) {
 			throw new ApiException("Generic Insert","You must override this method.");
 		}
 
 		/// <summary>
 		/// Rows from a source table are inserted; other rows are echoed as output rows.
 		/// </summary>
-		public virtual void ProcessRow(JsonWriter row) {
+		public virtual void ProcessRow(Item row) {
 			if(rowSource!=null) {
 				InsertRow(row);
 			} else {
@@ -89,7 +89,7 @@ namespace GoogleSheets {
 			}
 		}
 
-		public virtual void FlushRows(JsonWriter row) {
+		public virtual void FlushRows(Item row) {
 			P.le();
 			return;
 		}

@@ -275,7 +275,7 @@ namespace GoogleSheets
             while (base.o.q())
             {
                 base.m();
-                JsonWriter e = this.h.lM();
+                Item e = this.h.lM();
                 e.He(true);
                 e.bc(base.o.F());
                 e.HZ(base.o.u());

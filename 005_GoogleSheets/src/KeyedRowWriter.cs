@@ -22,7 +22,7 @@ namespace GoogleSheets {
             base.Initialize(context);
             hasIndexedColumns = true;
         }
-        public override void ProcessRow(JsonWriter mWBRow) {
+        public override void ProcessRow(Item mWBRow) {
             if (isFirstRow) {
                 ArrayList arr = mWBRow.HY();
                 arr[0] = primaryKeyIdentifier;

@@ -21,7 +21,7 @@ namespace GoogleSheets
             respectCase = ErrorContext.Ys(olEContext.HY("transform:respectcase"), false);
             values = new JsonObjectMap();
         }
-        public override void ProcessRow(JsonWriter ojDXRow) {
+        public override void ProcessRow(Item ojDXRow) {
             int counter;
             // The names are set only once; later, longer rows add names for the extra positions.
             if (values.A() == 0) {
@@ -38,7 +38,7 @@ namespace GoogleSheets
             }
             ojDXRow.HZ(values);
         }
-        protected internal virtual void WriteColumnNames(JsonWriter row, Int32 index) {
+        protected internal virtual void WriteColumnNames(Item row, Int32 index) {
             for (int counter = 2; counter < row.HY().Count; counter++) {
                 values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
             }

@@ -81,9 +81,9 @@ namespace GoogleSheets {
 				foreach (object source in sources)
 				{
 					string spreadsheetId;
-					if (source is JsonWriter)
+					if (source is Item)
 					{
-						spreadsheetId = ((JsonWriter)source).Hr("id");
+						spreadsheetId = ((Item)source).Hr("id");
 					}
 					else spreadsheetId = ErrorContext.PJ(source);
 					// The key is appended to the URL only when an APIKey is set; otherwise the
@@ -125,7 +125,7 @@ namespace GoogleSheets {
 					// here are always the latest successful result for this spreadsheet.
 					if (sheetRows != null)
 					{
-					    foreach (JsonWriter row in sheetRows)
+					    foreach (Item row in sheetRows)
 					    {
 					        SheetInfo sheet = new SheetInfo();
 					        sheet.SpreadsheetId = row.Hr("__spreadsheetid");
@@ -147,7 +147,7 @@ namespace GoogleSheets {
 		/// Each call waits, then tries once; the wait doubles after every NotFoundError. With the
 		/// defaults 2000 and 4, the waits are 2000, 4000, 8000 and 16000 ms before giving up.
 		/// </summary>
-		public JsonWriter[] RequestWithRetry(JsonWriter request, IRequestContext context)
+		public Item[] RequestWithRetry(Item request, IRequestContext context)
 		{
 			System.Threading.Thread.Sleep(retryWaitTime);
 			remainingRetries -= 1;
@@ -253,12 +253,12 @@ namespace GoogleSheets {
 			// requests do not inherit the name filter.
 			dbf.YT("query", BuildNameQuery(names, dbf));
 			dbf.YT("skipChildren", "true");
-			JsonWriter[] folders = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] folders = P.xN(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (folders.Length > 0)
 			{
-				foreach (JsonWriter folder in folders)
+				foreach (Item folder in folders)
 				{
 					// Ids already given directly are skipped, so a folder named and given by id is
 					// queried only once.
@@ -273,12 +273,12 @@ namespace GoogleSheets {
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
 		{
 			dbf.YT("query", BuildNameQuery(names, dbf));
-			JsonWriter[] files = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] files = P.xN(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (files.Length > 0)
 			{
-				foreach (JsonWriter file in files)
+				foreach (Item file in files)
 				{
 					if (!spreadsheetIds.Contains(file.Hr("id")))
 						ids.Add(file.Hr("id"));
@@ -293,7 +293,7 @@ namespace GoogleSheets {
 		/// an existing query q the result is "q AND (name='x' OR name='y')". An empty existing
 		/// query leaves a closing parenthesis with no opening one.
 		/// </summary>
-		public static string BuildNameQuery(ExpressionList<string> names, JsonWriter request)
+		public static string BuildNameQuery(ExpressionList<string> names, Item request)
 		{
 			string query = request.Hr("query");
 			if (!ErrorContext.fY(query))
@@ -528,7 +528,7 @@ namespace GoogleSheets {
 		/// Rows that are not spreadsheets, such as folders, still update the page token but are not
 		/// collected.
 		/// </summary>
-		public override void ProcessRow(JsonWriter row)
+		public override void ProcessRow(Item row)
 		{
 			nextPageToken = row.Hr("NextPageToken");
 			if (ErrorContext.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
@@ -547,7 +547,7 @@ namespace GoogleSheets {
 		private bool idsOnly = true;
 		private int retryWaitTime = 2000;
 		private int remainingRetries = 4;
-		private JsonWriter[] sheetRows = null;
+		private Item[] sheetRows = null;
 
 		public sealed class SheetInfo
 		{

@@ -13,7 +13,7 @@ namespace GoogleSheets
             mappedColumns = map;
         }
 
-        protected internal override void WriteColumnNames(JsonWriter row, Int32 index) {
+        protected internal override void WriteColumnNames(Item row, Int32 index) {
             Int32 counter = 0;
             string[] cellValues = ErrorContext.aw(row.HM("values.*.formattedvalue*"));
             for (int x = 0; x < cellValues.Length; x++) {

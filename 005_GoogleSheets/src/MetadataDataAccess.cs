@@ -263,7 +263,7 @@ namespace GoogleSheets
             // the statement so only column metadata reaches the caller.
             if (ExecutionModes.IsSchemaOnly(maxRows))
             {
-                rs = new MetadataResultSet(new ExpressionList<JsonWriter>(), select, (IConnectionHost)connection, (ResultTypeFilter)null);
+                rs = new MetadataResultSet(new ExpressionList<Item>(), select, (IConnectionHost)connection, (ResultTypeFilter)null);
             }
             else
             {
@@ -317,7 +317,7 @@ namespace GoogleSheets
                 }
 
                 Object whereClauseEvaluation = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
-                ExpressionList<JsonWriter> values = null;
+                ExpressionList<Item> values = null;
                 // A WHERE clause that evaluates to a constant false, or to null, skips every
                 // listing, so the result set is empty but still carries the columns. A query with
                 // no WHERE clause, or with criteria that cannot be folded to a constant false,
@@ -426,7 +426,7 @@ namespace GoogleSheets
 
                         for (int r = 0; r < properties.Count(); r++)
                         {
-                            JsonWriter row = properties.GetRow(r);
+                            Item row = properties.GetRow(r);
                             String name = ErrorContext.ToSafeString(row.GetEntry("PropertyName"));
                             // These three properties still appear as rows from the metadata set,
                             // but they never get a Value entry.
@@ -504,7 +504,7 @@ namespace GoogleSheets
 
                 // A table name that matches no branch leaves values null, and it is replaced by an
                 // empty list so the result set always has a row list.
-                rs = new MetadataResultSet(values == null ? new ExpressionList<JsonWriter>() : values, select, (IConnectionHost)connection, (ResultTypeFilter)null);
+                rs = new MetadataResultSet(values == null ? new ExpressionList<Item>() : values, select, (IConnectionHost)connection, (ResultTypeFilter)null);
             }
 
             return rs;
@@ -514,7 +514,7 @@ namespace GoogleSheets
         /// Returns one row for each existing catalog.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetCatalogs(ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetCatalogs(ExpressionList<ExtraColumnSpec> customCols)
         {
             CatalogInfo[] catalogs = null;
             try
@@ -526,14 +526,14 @@ namespace GoogleSheets
                 throw new ApiException("GetSchemas", ErrorContext.GetMessage(e), e);
             }
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (catalogs != null)
             {
                 for (int index = 0; index < catalogs.Length; index++)
                 {
                     CatalogInfo catalog = catalogs[index];
-                    JsonWriter row = ApiRequestFactory.CreateRow();
+                    Item row = ApiRequestFactory.CreateRow();
                     row.AddEntry("CatalogName", catalog.GetCatalogName());
 
                     if (customCols != null)
@@ -557,7 +557,7 @@ namespace GoogleSheets
         /// </summary>
         /// <param name="catalogName">The catalog pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetSchemas(String catalogName)
+        private ExpressionList<Item> GetSchemas(String catalogName)
         {
             SchemaInfo[] catalogs = null;
             try
@@ -569,14 +569,14 @@ namespace GoogleSheets
                 throw new ApiException("GetCatalogs", ErrorContext.GetMessage(e), e);
             }
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (catalogs != null)
             {
                 for (int index = 0; index < catalogs.Length; index++)
                 {
                     SchemaInfo catalog = catalogs[index];
-                    JsonWriter row = ApiRequestFactory.CreateRow();
+                    Item row = ApiRequestFactory.CreateRow();
                     row.AddEntry("CatalogName", catalog.GetCatalogName());
                     row.AddEntry("SchemaName", catalog.GetSchemaName());
 
@@ -586,7 +586,7 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetTables(String catalogName, String schemaName, String tableName, String[] tableTypes, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetTables(String catalogName, String schemaName, String tableName, String[] tableTypes, ExpressionList<ExtraColumnSpec> customCols)
         {
             TableListOptions opts = new TableListOptions();
             // The catalog-schema expansion setting comes from the connection, while the sort
@@ -621,11 +621,11 @@ namespace GoogleSheets
             if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 TableInfo tableInfo = tables.GetTable(index);
                 row.AddEntry("CatalogName", tableInfo.GetCatalogName());
                 row.AddEntry("SchemaName", tableInfo.GetSchemaName());
@@ -651,10 +651,10 @@ namespace GoogleSheets
         /// Returns the identities affected by the last batch executed on the connection.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetIdentities()
+        private ExpressionList<Item> GetIdentities()
         {
             BatchInfo batch = connection.GetLastBatch();
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (batch != null)
             {
@@ -662,7 +662,7 @@ namespace GoogleSheets
                 // column, or the lookup fails. The Id value then falls back to an entry named
                 // "Id".
                 String keyColumn = FindKeyColumnName(batch.GetTable(), connection);
-                ExpressionList<JsonWriter> idResults = batch.GetResults();
+                ExpressionList<Item> idResults = batch.GetResults();
                 String batchId = batch.GetBatchId();
                 SqlParser query = batch.GetQuery();
                 // Statement types other than the four below, and batches without a query, report
@@ -694,8 +694,8 @@ namespace GoogleSheets
                 {
                     for (int i = 0; i < idResults.GetCount(); i++)
                     {
-                        JsonWriter idResult = idResults.ItemAt(i);
-                        JsonWriter row = ApiRequestFactory.CreateRow();
+                        Item idResult = idResults.ItemAt(i);
+                        Item row = ApiRequestFactory.CreateRow();
                         row.AddEntry("Id", idResult.GetEntry(ErrorContext.IsEmpty(keyColumn) ? "Id" : keyColumn));
                         row.AddEntry("Batch", batchId);
                         row.AddEntry("Operation", queryType);
@@ -743,7 +743,7 @@ namespace GoogleSheets
                         int idColumn = ErrorContext.IsEmpty(keyColumn) ? -1 : resultsMetadata.IndexOf(keyColumn, null);
                         while (res.Next())
                         {
-                            JsonWriter row = ApiRequestFactory.CreateRow();
+                            Item row = ApiRequestFactory.CreateRow();
                             if (idColumn > -1)
                                 row.AddEntry("Id", (string)res.GetValue(idColumn, 16));
                             row.AddEntry("Batch", batchId);
@@ -786,7 +786,7 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetIndexes(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetIndexes(String catalogName, String schemaName, String tableName)
         {
             IndexInfoList indexes = null;
             indexes = connection.GetIndexes(catalogName, schemaName, tableName);
@@ -796,11 +796,11 @@ namespace GoogleSheets
             if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 indexes.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int index = 0; index < indexes.Count(); index++)
             {
                 IndexInfo idx = indexes.GetIndex(index);
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 row.AddEntry("CatalogName", idx.GetCatalogName());
                 row.AddEntry("SchemaName", idx.GetSchemaName());
@@ -825,7 +825,7 @@ namespace GoogleSheets
         /// <param name="tableName">The view pattern to limit which entries to return, null to not limit</param>
         /// <param name="customCols">The column descriptions for the 'CustomizedSysViews' config value</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetViews(String catalogName, String schemaName, String tableName, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetViews(String catalogName, String schemaName, String tableName, ExpressionList<ExtraColumnSpec> customCols)
         {
             TableInfoList tables = connection.GetViews(catalogName, schemaName, tableName);
 
@@ -834,11 +834,11 @@ namespace GoogleSheets
             if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 TableInfo tableInfo = tables.GetTable(index);
                 row.AddEntry("CatalogName", tableInfo.GetCatalogName());
                 row.AddEntry("SchemaName", tableInfo.GetSchemaName());
@@ -868,7 +868,7 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetTablesViews(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetTablesViews(String catalogName, String schemaName, String tableName)
         {
             // The false argument is passed straight to the connection.
             TableInfoList tables = connection.GetTablesAndViews(catalogName, schemaName, tableName, false);
@@ -883,7 +883,7 @@ namespace GoogleSheets
             if (connection.GetConfigAsBoolean(DbOptions.SortTables, true))
                 tables.Sort();
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
@@ -932,7 +932,7 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
             TableInfo2 columns = new TableInfo2();
             // Modes below 2 use the enhanced column listing, which includes pseudo columns. Modes
@@ -984,11 +984,11 @@ namespace GoogleSheets
             String pcs = connection.GetConnectionProperty("PseudoColumns");
             ExpressionList<PseudoColumnInfo> pc = ColumnFactory.ParsePseudoColumns(pcs, tableName);
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < columns.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 ColumnInfo columnInfo = columns.GetColumn(index);
 
@@ -1097,9 +1097,9 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetKeyColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetKeyColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
-            ExpressionList<JsonWriter> result;
+            ExpressionList<Item> result;
             if (options == 4)
             {
                 result = GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols);
@@ -1113,7 +1113,7 @@ namespace GoogleSheets
                 result = GetPrimaryKeys(catalogName, schemaName, tableName);
                 // In mode 2 the result is primary key rows followed by foreign key rows, in that
                 // order.
-                result.AddRange((ICollection<JsonWriter>)GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols));
+                result.AddRange((ICollection<Item>)GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols));
             }
             return result;
         }
@@ -1125,7 +1125,7 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetPrimaryKeys(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetPrimaryKeys(String catalogName, String schemaName, String tableName)
         {
             TableInfo2 columns = connection.GetColumnSet(catalogName, schemaName, tableName);
             TableInfo2 keys = new TableInfo2();
@@ -1151,10 +1151,10 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetForeignKeys(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetForeignKeys(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
             ForeignKeyInfo[] keys = new ForeignKeyInfo[0];
-            ExpressionList<JsonWriter> result;
+            ExpressionList<Item> result;
             if (options == 6)
             {
                 try
@@ -1192,7 +1192,7 @@ namespace GoogleSheets
         /// <param name="procedureName">The procedure pattern to limit which entries to return, null to not limit</param>
         /// <param name="procedureType">The procedure type to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetProcedures(String catalogName, String schemaName, String procedureName, String procedureType)
+        private ExpressionList<Item> GetProcedures(String catalogName, String schemaName, String procedureName, String procedureType)
         {
             ProcedureInfoList procedures = connection.GetProcedures(catalogName, schemaName, procedureName, false);
 
@@ -1204,11 +1204,11 @@ namespace GoogleSheets
             if (!ErrorContext.IsEmpty(procedureType))
                 procedures.ApplyFilter(5, procedureType, "ProcedureType");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < procedures.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 SpInfo sp = procedures.GetProcedure(index);
 
                 row.AddEntry("CatalogName", sp.GetCatalogName());
@@ -1230,7 +1230,7 @@ namespace GoogleSheets
         /// <param name="procedureName">The procedure pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetParameters(String catalogName, String schemaName, String procedureName, String columnName)
+        private ExpressionList<Item> GetParameters(String catalogName, String schemaName, String procedureName, String columnName)
         {
             ParameterInfoList parms = connection.GetProcedureParameters(catalogName, schemaName, procedureName);
 
@@ -1245,11 +1245,11 @@ namespace GoogleSheets
             if (!ErrorContext.IsEmpty(columnName))
                 parms.ApplyFilter(5, columnName, "ColumnName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < parms.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 SpParameterInfo param = parms.GetParameter(index);
 
@@ -1279,9 +1279,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetStatistics(String connectionId, String id)
+        private ExpressionList<Item> GetStatistics(String connectionId, String id)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             RunningQuery[] stats = QueryStatsRepository.GetQueries(connectionId, id);
             for (int i = 0; i < stats.Length; i++)
@@ -1291,9 +1291,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetSyncs(string query)
+        private ExpressionList<Item> GetSyncs(string query)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             SqlReplicateStatement rep = null;
             // An empty Query value means no statement is parsed, and a null statement is passed to
@@ -1306,7 +1306,7 @@ namespace GoogleSheets
 
             while (manager.Next())
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("ReplicateId", manager.GetReplicateId());
                 row.AddEntry("Query", manager.GetQuery());
                 row.AddEntry("Source", manager.GetSource());
@@ -1327,9 +1327,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private static JsonWriter ToDataRow(RunningQuery stat)
+        private static Item ToDataRow(RunningQuery stat)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Id", stat.Id);
             row.AddEntry("ConnectionId", stat.ConnectionId);
             row.AddEntry("Sql", stat.Sql);
@@ -1339,7 +1339,7 @@ namespace GoogleSheets
             row.AddEntry("StartTime", stat.StartTime == null ? null : stat.StartTime.ToUTCString("yyyy-MM-dd HH:mm:ss"));
             row.AddEntry("AffectedRows", Convert.ToString(stat.AffectedRows));
 
-            JsonWriter r = row;
+            Item r = row;
             return r;
         }
 
@@ -1891,13 +1891,13 @@ namespace GoogleSheets
             return customCols;
         }
 
-        private ExpressionList<JsonWriter> OnlyForeignKeyRows(ForeignKeyInfo[] keys, string foreignKeyType)
+        private ExpressionList<Item> OnlyForeignKeyRows(ForeignKeyInfo[] keys, string foreignKeyType)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < keys.Length; i++)
             {
                 ForeignKeyInfo key = keys[i];
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("CatalogName", key.GetFkCatalogName());
                 row.AddEntry("SchemaName", key.GetFkSchemaName());
                 row.AddEntry("TableName", key.GetFkTableName());
@@ -1920,13 +1920,13 @@ namespace GoogleSheets
             return results;
         }
 
-        private static ExpressionList<JsonWriter> OnlyPrimaryKeyRows(ColumnInfo[] keys)
+        private static ExpressionList<Item> OnlyPrimaryKeyRows(ColumnInfo[] keys)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < keys.Length; i++)
             {
                 ColumnInfo key = keys[i];
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("CatalogName", key.GetCatalogName());
                 row.AddEntry("SchemaName", key.GetSchemaName());
                 row.AddEntry("TableName", key.GetTableName());
@@ -1945,12 +1945,12 @@ namespace GoogleSheets
         /// Only LIKE (case-insensitive) and = are supported, and both compare without regard to
         /// case. Any other operator, or a row without the column, drops the row.
         /// </summary>
-        private static ExpressionList<JsonWriter> FilterRows(String columnName, String op, String value, ExpressionList<JsonWriter> rows)
+        private static ExpressionList<Item> FilterRows(String columnName, String op, String value, ExpressionList<Item> rows)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < rows.GetCount(); i++)
             {
-                JsonWriter row = rows.ItemAt(i);
+                Item row = rows.ItemAt(i);
                 String rowValue = row.GetEntry(columnName);
                 if (rowValue != null)
                 {
@@ -1970,9 +1970,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetSQLInfo(SqlConditionNode criteria, ConnectionHandle handle)
+        private ExpressionList<Item> GetSQLInfo(SqlConditionNode criteria, ConnectionHandle handle)
         {
-            ExpressionList<JsonWriter> results = GetSQLInfoDataRows(handle);
+            ExpressionList<Item> results = GetSQLInfoDataRows(handle);
             // Only a single comparison on a column is applied. Compound criteria such as AND or OR
             // leave all rows in place, and the outer query handles them.
             if (criteria is SqlCriteria)
@@ -1997,9 +1997,9 @@ namespace GoogleSheets
         /// <summary>
         /// The same single-condition filtering as GetSQLInfo, applied to the option rows.
         /// </summary>
-        private static ExpressionList<JsonWriter> GetOptions(SqlConditionNode criteria)
+        private static ExpressionList<Item> GetOptions(SqlConditionNode criteria)
         {
-            ExpressionList<JsonWriter> results = GetOptions();
+            ExpressionList<Item> results = GetOptions();
             if (criteria is SqlCriteria)
             {
                 SqlCriteria crit = (SqlCriteria)criteria;
@@ -2019,11 +2019,11 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetInformation()
+        private ExpressionList<Item> GetInformation()
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Product", ProviderSettings.GetDefaultSetting("Product"));
             row.AddEntry("Version", ProviderSettings.GetDefaultSetting("Version"));
             row.AddEntry("Datasource", ProviderSettings.GetDefaultSetting("Datasource"));
@@ -2044,9 +2044,9 @@ namespace GoogleSheets
         /// </summary>
         /// <param name="handle">The connection used to look up the processing chain.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetSQLInfoDataRows(ConnectionHandle handle)
+        private ExpressionList<Item> GetSQLInfoDataRows(ConnectionHandle handle)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             String aggregates = "";
             if (this.BoolConfig("aggs"))
             {
@@ -2149,9 +2149,9 @@ namespace GoogleSheets
         /// Returns the configured options and their current values.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private static ExpressionList<JsonWriter> GetOptions()
+        private static ExpressionList<Item> GetOptions()
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             // Every option whose value is set and has a simple type is listed.
             Array options = Enum.GetValues(typeof(DbOptions));
@@ -2292,17 +2292,17 @@ namespace GoogleSheets
             return result;
         }
 
-        private static JsonWriter GetSysSQLInfoDataRow(String Name, String Value)
+        private static Item GetSysSQLInfoDataRow(String Name, String Value)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("NAME", Name);
             row.AddEntry("VALUE", Value);
             return row;
         }
 
-        private static JsonWriter GetOption(String name, String value)
+        private static Item GetOption(String name, String value)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Name", name);
             row.AddEntry("Value", value);
             return row;

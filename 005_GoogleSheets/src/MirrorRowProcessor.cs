@@ -24,7 +24,7 @@ namespace GoogleSheets
 
         private TableInfo2 columns = new TableInfo2();
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			// The mapping is built from the first row's column map, so later rows must have the
 			// same layout.

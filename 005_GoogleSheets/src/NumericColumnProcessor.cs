@@ -24,7 +24,7 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			foreach (string key in this.textColumns)
 			{

@@ -9,7 +9,7 @@ namespace GoogleSheets
     /// </summary>
     internal abstract class PagedQueryHandler : IApiMethod, IDescribed
     {
-        private ExpressionList<JsonWriter> pendingRows;
+        private ExpressionList<Item> pendingRows;
         private int pageSize;
         private int rowCount;
         private IRequestContext context;
@@ -29,7 +29,7 @@ namespace GoogleSheets
 
             this.context = a;
 
-            pendingRows = new ExpressionList<JsonWriter>();
+            pendingRows = new ExpressionList<Item>();
             // PageSize defaults to 100 when the connection does not set it.
             pageSize = conn.K("PageSize", 100);
 
@@ -59,7 +59,7 @@ namespace GoogleSheets
         /// Stores the results to be later set.
         /// </summary>
         /// <param name="a"></param>
-        public void AddRecord(JsonWriter a)
+        public void AddRecord(Item a)
         {
             // Once rowCount reaches pageSize, FlushPage runs on each record; after the first call
             // it finds no buffered rows and writes only this record. With a page size of 100, rows
@@ -85,7 +85,7 @@ namespace GoogleSheets
                 // the first page are not described.
                 var header = new ColumnTypeRegistry();
                 {
-                    ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                    ItemEnumerator<Item> oL = pendingRows.CreateEnumerator();
                     try
                     {
                         while (oL.MoveNext())
@@ -137,12 +137,12 @@ namespace GoogleSheets
         private void WritePendingRows()
         {
             {
-                ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                ItemEnumerator<Item> oL = pendingRows.CreateEnumerator();
                 try
                 {
                     while (oL.MoveNext())
                     {
-                        JsonWriter itr = oL.Current;
+                        Item itr = oL.Current;
                         this.WriteRow(itr);
                     }
                 }
@@ -160,7 +160,7 @@ namespace GoogleSheets
             pendingRows.Clear();
         }
 
-        private void WriteRow(JsonWriter a)
+        private void WriteRow(Item a)
         {
             // The request row is reset before each write so values from the previous row are not
             // carried over.

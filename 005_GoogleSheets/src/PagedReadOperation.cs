@@ -108,20 +108,20 @@ namespace GoogleSheets {
 			return;
 		}
 
-		public virtual void OnRowRead(JsonWriter row) {
+		public virtual void OnRowRead(Item row) {
 			return;
 		}
 
-		public virtual void OnRowStart(JsonWriter row) {
+		public virtual void OnRowStart(Item row) {
 			return;
 		}
 
-		public virtual void OnRowEnd(JsonWriter row) {
+		public virtual void OnRowEnd(Item row) {
 			P.le();
 			return;
 		}
 
-		public virtual void ProcessRow(JsonWriter row) {
+		public virtual void ProcessRow(Item row) {
 			rowCount++;
 			if(currentRow==null) {
 				// Only the first row is kept in currentRow.

@@ -17,7 +17,7 @@ namespace GoogleSheets
             this.isPaged = !ErrorContext.Ys(a.HY("isSingleRow"), false);
         }
 
-        public override void OnRow(JsonWriter a)
+        public override void OnRow(Item a)
         {
             // isPaged becomes true once this page has delivered pageSize rows; a shorter page
             // leaves it false and paging stops. With the default pageSize of -1 it is true from
@@ -25,7 +25,7 @@ namespace GoogleSheets
             this.isPaged = ++this.rowCount >= this.pageSize;
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
             this.keyValue = a.Hr(this.keyAttribute);
         }

@@ -6,7 +6,7 @@ namespace GoogleSheets {
 	/// dbh is non-empty.
 	/// </summary>
 	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter,IRowSource{
-		protected internal StringList2<JsonWriter> updateRows=new StringList2<JsonWriter>();
+		protected internal StringList2<Item> updateRows=new StringList2<Item>();
 		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
 		protected internal ResultInfoReader tableSource;
 		protected internal bool singleRowResult=false;
@@ -25,7 +25,7 @@ namespace GoogleSheets {
 			if(l.GetUpdate().GetSelect()!=null) {
 				tableName=l.GetUpdate().GetSelect().GetTableName();
 				tableSource=((OperationContext)this).u.v();
-				JsonWriter[] rows;
+				Item[] rows;
 				try {
 					// An empty source table name gives null rows rather than a lookup.
 					rows=ErrorContext.fY(tableName)?null:tableSource.p(tableName);
@@ -56,18 +56,18 @@ namespace GoogleSheets {
 			}
 		}
 
-		public virtual void HandleRows(JsonWriter[] rows) {
+		public virtual void HandleRows(Item[] rows) {
 			throw new ApiException("Generic Update","You must override this method.");
 		}
 
-		public virtual void PatchRow(JsonWriter row) {
+		public virtual void PatchRow(Item row) {
 			throw new ApiException("Generic Update","You must override this method.");
 		}
 
 		/// <summary>
 		/// Rows from a source table are patched; other rows are echoed as output rows.
 		/// </summary>
-		public virtual void ProcessRow(JsonWriter row) {
+		public virtual void ProcessRow(Item row) {
 			if(tableSource!=null) {
 				PatchRow(row);
 			} else {
@@ -75,7 +75,7 @@ namespace GoogleSheets {
 			}
 		}
 
-		public virtual void FlushRows(JsonWriter row) {
+		public virtual void FlushRows(Item row) {
 			P.le();
 			return;
 		}

@@ -192,7 +192,7 @@ namespace GoogleSheets {
       }
     }
 
-    public void OnFeedReceived(ExpressionList<JsonWriter> openTag) {
+    public void OnFeedReceived(ExpressionList<Item> openTag) {
 
     }
 
@@ -202,7 +202,7 @@ namespace GoogleSheets {
     /// </summary>
     public void ProcessCellEntry(IRequestContext xml) {
       
-        JsonWriter xmlTag = xml.lM();
+        Item xmlTag = xml.lM();
         string rowNum = xmlTag.Hr("gs:cell@row");
         string colNum = xmlTag.Hr("gs:cell@col");
       

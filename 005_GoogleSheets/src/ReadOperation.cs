@@ -31,18 +31,18 @@ namespace GoogleSheets {
 			return tag;
 		}
 
-		public virtual void ProcessRow(JsonWriter row) {
+		public virtual void ProcessRow(Item row) {
 			rowCount++;
 			OnRowBegin(row);
 			OnRowRead(row);
 			AdvanceRow(row);
 		}
 
-		public virtual void OnRowRead(JsonWriter row) {
+		public virtual void OnRowRead(Item row) {
 			return;
 		}
 
-		public virtual void OnRowBegin(JsonWriter row) {
+		public virtual void OnRowBegin(Item row) {
 			return;
 		}
 
@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		/// Advancing closes the current output row, so overrides that skip the base call emit no
 		/// rows.
 		/// </summary>
-		public virtual void AdvanceRow(JsonWriter row) {
+		public virtual void AdvanceRow(Item row) {
 			P.le();
 			return;
 		}

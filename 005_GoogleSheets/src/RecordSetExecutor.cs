@@ -13,7 +13,7 @@ namespace GoogleSheets
 
       private IApiMethod innerOperation;
 
-      private ExpressionList<JsonWriter> records;
+      private ExpressionList<Item> records;
 
       /// <summary>
       /// Runs the inner operation and writes the affected row count and the collected records.
@@ -22,7 +22,7 @@ namespace GoogleSheets
       /// <exception cref="ApiException"/>
       public void Execute(IRequestContext a)
         {
-            JsonWriter oTracker = ApiRequestFactory.K();
+            Item oTracker = ApiRequestFactory.K();
             ErrorContext.az(a.lG(), oTracker, false);
             oTracker.YT("FromRecordsAffected", "true");
             // Passing this as the listener makes the inner operation call AddRecord for each row.
@@ -42,14 +42,14 @@ namespace GoogleSheets
             RecordSetExecutor.WriteRecords(a, this.records);
         }
 
-      public static void WriteRecords(IRequestContext a, ExpressionList<JsonWriter> b)
+      public static void WriteRecords(IRequestContext a, ExpressionList<Item> b)
         {
             var oL = b.CreateEnumerator();
             try
             {
                 while (oL.MoveNext())
                 {
-                    JsonWriter itr = oL.Current;
+                    Item itr = oL.Current;
                     ConnectionHelpers.CopyParameters(itr, a.lM());
                     a.le();
                 }
@@ -68,7 +68,7 @@ namespace GoogleSheets
 
       public static void WriteAffectedRows(IRequestContext context, int count)
         {
-            JsonWriter header = context.lM();
+            Item header = context.lM();
             header.YT("@affectedrows", "" + count);
             context.le();
         }
@@ -78,7 +78,7 @@ namespace GoogleSheets
             return null;
         }
 
-        public void AddRecord(JsonWriter a)
+        public void AddRecord(Item a)
         {
             this.records.Add(a);
         }

@@ -9,7 +9,7 @@ namespace GoogleSheets {
 	}
 		public void Execute(IRequestContext context) 	{ //main 
 			this.oEContext = context;
-			JsonWriter request = context.lo();
+			Item request = context.lo();
 			ErrorContext.az(context.lG(), request, false);
 
             // The sheet is looked up in the destination spreadsheet, because this is called after

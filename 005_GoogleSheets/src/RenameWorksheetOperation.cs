@@ -78,7 +78,7 @@ namespace GoogleSheets
             }
 
             // Get spreadsheet information
-            JsonWriter parameters = context.lo();
+            Item parameters = context.lo();
             foreach (string key in context.lG().HP())
             {
                 parameters.YT(key, context.HY(key));
@@ -88,7 +88,7 @@ namespace GoogleSheets
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
             string oldName = context.HY("oldName");
-            foreach (JsonWriter sheet in context.ao(new ListWorksheetsOperation(), parameters))
+            foreach (Item sheet in context.ao(new ListWorksheetsOperation(), parameters))
             {
                 if (sheet.Hr("ggl:sheetname").Equals(oldName))
                 {

@@ -115,7 +115,7 @@ namespace GoogleSheets
 		/// Each option is filled only while it is still empty, so values set earlier win and a
 		/// repeated call adds nothing.
 		/// </summary>
-		public void LoadSettings(JsonWriter c)
+		public void LoadSettings(Item c)
 		{
 			if (ErrorContext.fY(this.requestType) && !ErrorContext.fY(c.Hr("requesttype")))
 			{

@@ -2,9 +2,9 @@ using System;
 
 namespace GoogleSheets
 {
-	internal class RowComparer : KeyedComparerBase<JsonWriter>
+	internal class RowComparer : KeyedComparerBase<Item>
 	{
-		public override int Compare(JsonWriter left, JsonWriter right)
+		public override int Compare(Item left, Item right)
 		{
 			string[] columns;
 			int compareTmp;
@@ -46,7 +46,7 @@ namespace GoogleSheets
 			}
 			return result;
 		}
-		protected internal override string GetKey(JsonWriter row)
+		protected internal override string GetKey(Item row)
 		{
 			try
 			{

@@ -34,7 +34,7 @@ namespace GoogleSheets
         {
         }
 
-        public virtual void OnRow(JsonWriter a)
+        public virtual void OnRow(Item a)
         {
         }
 
@@ -60,6 +60,6 @@ namespace GoogleSheets
             return a;
         }
 
-        public abstract void ProcessRow(JsonWriter row);
+        public abstract void ProcessRow(Item row);
     }
 }

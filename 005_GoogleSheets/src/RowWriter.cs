@@ -54,7 +54,7 @@ namespace GoogleSheets
 					}
 					try
 					{
-						JsonWriter writer = this.context.lM();
+						Item writer = this.context.lM();
 						unchecked
 						{
 							writer.He(true);

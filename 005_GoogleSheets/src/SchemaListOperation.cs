@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	internal abstract class SchemaListOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
 		protected internal IList<TableDescriptor> schemaList=new ExpressionList<TableDescriptor>();
 		public abstract void BuildRequest();
-		public abstract void ProcessRow(JsonWriter row);
+		public abstract void ProcessRow(Item row);
 		public override void Process(IRequestContext context) {
 			Configure6(context);
 			Send();

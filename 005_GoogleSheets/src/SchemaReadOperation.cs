@@ -7,7 +7,7 @@ namespace GoogleSheets {
 	internal abstract class SchemaReadOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
 		protected internal ExpressionList<TableDescriptor> schemas=new ExpressionList<TableDescriptor>();
 		public abstract void LoadSchemas();
-		public abstract void ProcessRow(JsonWriter row);
+		public abstract void ProcessRow(Item row);
 		public override void Process(IRequestContext context) {
 			Configure5(context);
 			SendRequest();

@@ -47,12 +47,12 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void OnRow(JsonWriter a)
+		public override void OnRow(Item a)
 		{
 			this.rowsScanned++;
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			int e;
 			foreach (string s in a.HP())

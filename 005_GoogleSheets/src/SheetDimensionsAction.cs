@@ -33,7 +33,7 @@ namespace GoogleSheets {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sColumnCount);
             }
 
-            JsonWriter ojDCxt = olEContext.lo();
+            Item ojDCxt = olEContext.lo();
             ErrorContext.az(olEContext.lG(), ojDCxt, false);
             ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
             ojDCxt.YT("postdata", json.ToString());
@@ -46,8 +46,8 @@ namespace GoogleSheets {
         /// Lets another action start a resize by copying its connection settings into a new context
         /// and filling in the four inputs. Orientation is not set, so the swapped branch applies.
         /// </summary>
-        public static void Dispatch(IRequestContext ctx, JsonWriter ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
-            JsonWriter o = ctx.lo();
+        public static void Dispatch(IRequestContext ctx, Item ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
+            Item o = ctx.lo();
             ErrorContext.az(ojDcxt, o, false);
             o.YT("SpreadSheetId", spreadsheetID);
             o.YT("SheetId", sheetId);

@@ -168,11 +168,11 @@ namespace GoogleSheets
             feedClient.t();
         }
 
-        public void Consume(ExpressionList<JsonWriter> rows) {}
+        public void Consume(ExpressionList<Item> rows) {}
 
         public void ProcessCellEntry(IRequestContext context)
         {
-            JsonWriter row = context.lM();
+            Item row = context.lM();
             if (!ErrorContext.fY(row.Hr("")))
             {
                 row.YT("ggl:rowid", row.Hr(""));

@@ -67,7 +67,7 @@ namespace GoogleSheets {
 				string title = Info(script, "title") ?? name.Substring(0, name.Length - 4);
 				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), title, title.StartsWith("sys_", StringComparison.OrdinalIgnoreCase) ? "SYSTEM TABLE" : "TABLE", null, Info(script, "description"), false, null));
 			}
-			foreach (JsonWriter row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTTABLES", Input(), null)) {
+			foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTTABLES", Input(), null)) {
 				string name = row.Hr("TableName");
 				if (ErrorContext.fY(name)) continue;
 				Hashtable extra = new Hashtable(StringComparer.OrdinalIgnoreCase);
@@ -91,11 +91,11 @@ namespace GoogleSheets {
 			} else if (script != null) {
 				result = ScriptColumns(table, script, "data");
 			} else {
-				JsonWriter input = Input();
+				Item input = Input();
 				input.YT("table", table);
 				input.YT("TableName", table);
 				List<ColumnInfo> list = new List<ColumnInfo>();
-				foreach (JsonWriter row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
+				foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
 					if (ErrorContext.fY(row.Hr("ColumnName"))) continue;
 					RequestParameters extra = new RequestParameters();
 					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.Hr(key));
@@ -125,7 +125,7 @@ namespace GoogleSheets {
 			string script = scripts.GetSchema(procedure + ".MIROREL");
 			List<SpParameterInfo> list = new List<SpParameterInfo>();
 			if (script == null) return list.ToArray();
-			foreach (JsonWriter row in new MetadataReader(connection, null).R(script)) {
+			foreach (Item row in new MetadataReader(connection, null).R(script)) {
 				if (!StringHelper.K(row.Hr("info:type"), "input")) continue;
 				string type = ErrorContext.YI(row.Hr("info:datatype"), "string");
 				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.Hr("info:name"), 1,
@@ -137,7 +137,7 @@ namespace GoogleSheets {
 		public override IResultSet ExecuteQuery(SQLQuery sqlQuery, QueryParameterCollection parameters, int behavior) {
 			SqlParser query = sqlQuery.GetQuery();
 			SqlApiHelpers.BindStatementParameters(query, parameters, null);
-			JsonWriter input = Input();
+			Item input = Input();
 			if (parameters != null)
 				foreach (QueryParameter p in parameters)
 					if (p.GetOriginalValue() != null) input.YT(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
@@ -149,7 +149,7 @@ namespace GoogleSheets {
 				foreach (SqlColumn argument in query.GetExec().GetColumns())
 					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
 				// An input the procedure declares with a default and is not given takes its default.
-				foreach (JsonWriter declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
+				foreach (Item declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
 					if (StringHelper.K(declared.Hr("info:type"), "input") && !ErrorContext.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
@@ -160,12 +160,12 @@ namespace GoogleSheets {
 			long kept = tableScript == null ? Keep(ref query, sqlQuery, parameters, behavior) : -1;
 			if (kept == 0) return new RowCountResultSet(0);
 			Criteria(query.GetStatement().GetCriteria(), input);
-			List<JsonWriter> rows;
+			List<Item> rows;
 			if (tableScript != null) {
 				rows = RunScript(tableScript, MethodOf(query.GetStatementType()), input, query);
 			} else {
 				if (ExecutionModes.A(behavior) && query.GetStatementType() == StatementType.SELECT)
-					return new RowResultSet(GetColumns(null, null, table), new List<JsonWriter>());
+					return new RowResultSet(GetColumns(null, null, table), new List<Item>());
 				// The values request reads the sheet whole (LIMIT and OFFSET only with ShowEmptyRows):
 				// the rest of a SELECT is the enhanced SQL layer's, which SupportEnhancedSQL=false leaves out.
 				SqlQueryStatement select = query.GetSelect();
@@ -178,7 +178,7 @@ namespace GoogleSheets {
 			if (query.GetStatementType() != StatementType.SELECT) {
 				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
-				foreach (JsonWriter row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
+				foreach (Item row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
 				return new RowCountResultSet(kept > 0 ? kept : affected);
 			}
 			return new RowResultSet(GetColumns(null, null, table), rows);
@@ -195,7 +195,7 @@ namespace GoogleSheets {
 			SqlStatement statement = query.GetStatement();
 			if ((query.GetStatementType() != StatementType.UPDATE && query.GetStatementType() != StatementType.DELETE) || SqlApiHelpers.HasSelectSource(statement))
 				return -1;
-			JsonWriter byId = new JsonWriter();
+			Item byId = new Item();
 			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
 			foreach (string key in byId.HP()) if (ErrorContext.YP(key, "Id")) return -1;
 			SqlSelectStatement select = new SqlSelectStatement();
@@ -223,7 +223,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>A statement on a sheet: its operation runs until it gives no more rows (a SELECT reads page after page from the iterator it keeps).</summary>
-		private List<JsonWriter> RunStatement(SqlParser query, JsonWriter input) {
+		private List<Item> RunStatement(SqlParser query, Item input) {
 			string name;
 			switch (query.GetStatementType()) {
 				case StatementType.INSERT: name = "INSERT"; break;
@@ -232,19 +232,19 @@ namespace GoogleSheets {
 				default: name = "SELECT"; break;
 			}
 			StateStore store = new StateStore();
-			List<JsonWriter> rows = new List<JsonWriter>();
+			List<Item> rows = new List<Item>();
 			while (true) {
-				JsonWriter[] page = Run("MELMETRO.GOOGLESHEETSADOOPS." + name, Copy(input), query, store);
+				Item[] page = Run("MELMETRO.GOOGLESHEETSADOOPS." + name, Copy(input), query, store);
 				rows.AddRange(page);
 				if (name != "SELECT" || page.Length == 0 || store.ar("ITERATOR") == null) break;
 			}
 			return rows;
 		}
 
-		private List<JsonWriter> RunScript(string script, string method, JsonWriter input, SqlParser query) {
+		private List<Item> RunScript(string script, string method, Item input, SqlParser query) {
 			// A mirorel:check block runs only when its attribute (an _input. one: the input) has a value.
 			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => ErrorContext.fY(input.Hr(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
-			List<JsonWriter> rows = new List<JsonWriter>();
+			List<Item> rows = new List<Item>();
 			foreach (Match step in Step.Matches(part)) {
 				Dictionary<string, string> a = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 				foreach (Match p in Pair.Matches(step.Groups[2].Value))
@@ -271,9 +271,9 @@ namespace GoogleSheets {
 			return op.ToUpperInvariant();
 		}
 
-		private JsonWriter[] Run(string key, JsonWriter input, SqlParser query) { return Run(key, input, query, new StateStore()); }
+		private Item[] Run(string key, Item input, SqlParser query) { return Run(key, input, query, new StateStore()); }
 
-		private JsonWriter[] Run(string key, JsonWriter input, SqlParser query, StateStore store) {
+		private Item[] Run(string key, Item input, SqlParser query, StateStore store) {
 			Type type = null;
 			if (ConnectorConfiguration.operations.ContainsKey(key)) type = ConnectorConfiguration.operations.m(key);
 			else if (ConnectorConfiguration.fallbackOperations != null && ConnectorConfiguration.fallbackOperations.ContainsKey(key)) type = ConnectorConfiguration.fallbackOperations.m(key);
@@ -287,8 +287,8 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The input of an operation: the connection's settings, with the defaults the requests need.</summary>
-		private JsonWriter Input() {
-			JsonWriter input = new JsonWriter();
+		private Item Input() {
+			Item input = new Item();
 			foreach (string name in connection.ListConnectionPropertyNames()) input.YT(name, connection.GetConnectionProperty(name));
 			Default(input, "Header", "true");
 			Default(input, "Orientation", "ROWS");
@@ -310,12 +310,12 @@ namespace GoogleSheets {
 			new string[] { "firewall_user", "FirewallUser" }, new string[] { "firewall_password", "FirewallPassword" }, new string[] { "firewall_type", "FirewallType" },
 			new string[] { "sslcert", "SSLServerCert" }, new string[] { "timeout", "Timeout" }, new string[] { "logfile", "Logfile" }, new string[] { "verbosity", "Verbosity" } };
 
-		private static void Default(JsonWriter input, string name, string value) {
+		private static void Default(Item input, string name, string value) {
 			if (ErrorContext.fY(input.Hr(name)) && value != null) input.YT(name, value);
 		}
 
-		private static JsonWriter Copy(JsonWriter input) {
-			JsonWriter copy = new JsonWriter();
+		private static Item Copy(Item input) {
+			Item copy = new Item();
 			ConnectionHelpers.CopyParameters(input, copy);
 			return copy;
 		}
@@ -328,7 +328,7 @@ namespace GoogleSheets {
 					list.Add(new ColumnInfo(m.Groups[1].Value, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 				return list.ToArray();
 			}
-			foreach (JsonWriter row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
+			foreach (Item row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
 				if (!StringHelper.K(row.Hr("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
 				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
@@ -374,7 +374,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Column = value criteria joined by AND become inputs under the column's name.</summary>
-		private static void Criteria(SqlExpression expression, JsonWriter input) {
+		private static void Criteria(SqlExpression expression, Item input) {
 			SqlCondition condition = expression as SqlCondition;
 			if (condition != null) {
 				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
@@ -403,10 +403,10 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class RowResultSet : IResultSet {
 		private readonly ColumnInfo[] columns;
-		private readonly List<JsonWriter> rows;
+		private readonly List<Item> rows;
 		private int index = -1;
 
-		public RowResultSet(ColumnInfo[] columns, List<JsonWriter> rows) {
+		public RowResultSet(ColumnInfo[] columns, List<Item> rows) {
 			this.columns = columns;
 			this.rows = rows;
 		}

@@ -16,7 +16,7 @@ namespace GoogleSheets
     protected internal ResultInfoReader DataClient;
     protected internal string TargetTableName;
 
-    protected internal StringList2<JsonWriter> ResultRows = new StringList2<JsonWriter>();
+    protected internal StringList2<Item> ResultRows = new StringList2<Item>();
     protected internal EvdeFen.Sql.ColumnInfo[] Columns = null;
 
     protected internal bool ReportSingleRow = false;
@@ -51,7 +51,7 @@ namespace GoogleSheets
         TargetTableName = l.GetDelete().GetSelect().GetTableName();
         DataClient = ((OperationContext)this).u.v(); //Connection metadata object.
 
-        JsonWriter[] rows;
+        Item[] rows;
         try
         {
           // An empty target table name gives null rows instead of a lookup.
@@ -105,12 +105,12 @@ namespace GoogleSheets
       }
     }
 
-    public virtual void DeleteRows(JsonWriter[] rows)
+    public virtual void DeleteRows(Item[] rows)
     {
       throw new ApiException("Generic Delete", "You must override this method.");
     }
 
-    public virtual void DeleteRow(JsonWriter row)
+    public virtual void DeleteRow(Item row)
     {
       throw new ApiException("Generic Delete", "You must override this method.");
     }
@@ -119,7 +119,7 @@ namespace GoogleSheets
     /// Rows are deleted only once the sub-SELECT path has set DataClient; otherwise they are
     /// skipped.
     /// </summary>
-    public virtual void HandleRow(JsonWriter row)
+    public virtual void HandleRow(Item row)
     {
       bool check = DataClient == null;
 
@@ -133,7 +133,7 @@ namespace GoogleSheets
       }
     }
 
-    public virtual void SkipRow(JsonWriter row)
+    public virtual void SkipRow(Item row)
     {
       P.le();
     }

@@ -8,25 +8,25 @@ namespace GoogleSheets {
 	/// appended after the sheet's last row, one cell a column in the column's place.
 	/// </summary>
 	internal class InsertRowsOperation : InsertOperation {
-		private readonly ExpressionList<JsonWriter> rowsToSend = new ExpressionList<JsonWriter>();
+		private readonly ExpressionList<Item> rowsToSend = new ExpressionList<Item>();
 
 		public override void BuildRows() {
 			this.d.B();
-			JsonWriter row = new JsonWriter();
+			Item row = new Item();
 			JsonEnumerator keys = this.d.j().n();
 			while (keys.HS()) {
 				FilterEntry entry = this.d.j().m((string)keys.HQ());
 				row.YT(entry.GetKey(), entry.GetValue());
 			}
-			this.HandleRows(new JsonWriter[] { row });
+			this.HandleRows(new Item[] { row });
 		}
 
-		public override void HandleRows(JsonWriter[] rows) {
-			if (rows != null) foreach (JsonWriter row in rows) rowsToSend.Add(row);
+		public override void HandleRows(Item[] rows) {
+			if (rows != null) foreach (Item row in rows) rowsToSend.Add(row);
 			BatchBuilder batch = new BatchBuilder();
 			batch.h("/json/majorDimension", ErrorContext.YI(dbf.Hr("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
 			int index = 0;
-			foreach (JsonWriter row in rowsToSend) {
+			foreach (Item row in rowsToSend) {
 				foreach (string column in row.HP()) {
 					if (ErrorContext.YP(column, "Id")) continue;
 					string value = row.Hr(column);
@@ -43,11 +43,11 @@ namespace GoogleSheets {
 			singleRowResult = true;
 		}
 
-		public override void InsertRow(JsonWriter row) {
+		public override void InsertRow(Item row) {
 			pendingRows.Add(row);
 		}
 
-		public override void FlushRows(JsonWriter row) {
+		public override void FlushRows(Item row) {
 			U.Add(row);
 		}
 	}
@@ -65,9 +65,9 @@ namespace GoogleSheets {
 			ReportSingleRow = true;
 		}
 
-		public override void DeleteRows(JsonWriter[] rows) {
+		public override void DeleteRows(Item[] rows) {
 			ExpressionList<string> ids = new ExpressionList<string>();
-			if (rows != null) foreach (JsonWriter row in rows) { ids.Add(row.Hr("id")); ResultRows.Add(row); }
+			if (rows != null) foreach (Item row in rows) { ids.Add(row.Hr("id")); ResultRows.Add(row); }
 			BuildDelete(ids.ToArray());
 		}
 
@@ -93,7 +93,7 @@ namespace GoogleSheets {
 			N = "/json/";
 		}
 
-		public override void DeleteRow(JsonWriter row) {
+		public override void DeleteRow(Item row) {
 		}
 	}
 
@@ -115,7 +115,7 @@ namespace GoogleSheets {
 			N = "/json/values";
 		}
 
-		public override void ProcessRow(JsonWriter row) {
+		public override void ProcessRow(Item row) {
 			P.le();
 		}
 	}
@@ -137,7 +137,7 @@ namespace GoogleSheets {
 		}
 
 		private void List(string spreadsheetId) {
-			JsonWriter request = P.lo();
+			Item request = P.lo();
 			ConnectionHelpers.CopyParameters(dbf, request);
 			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
 			request.YT("requesttype", "GET");
@@ -218,7 +218,7 @@ namespace GoogleSheets {
 
 	/// <summary>A JSON request through the HTTP step's settings (token, proxy, certificate), its body read as an element tree.</summary>
 	internal static class SheetsHttp {
-		public static string Get(IRequestContext context, JsonWriter request) {
+		public static string Get(IRequestContext context, Item request) {
 			RequestContext call = new RequestContext(request);
 			System.Net.HttpWebResponse response = HttpResponseHandler.Send(call);
 			string body;

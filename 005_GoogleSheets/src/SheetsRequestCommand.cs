@@ -15,7 +15,7 @@ namespace GoogleSheets
     {
       this.Configure(context);
       AppendRows();
-      SqlApiHelpers.ReleaseConnectionEntries(context, new KeyIndexMap<string, JsonWriter>(), new object(), true);
+      SqlApiHelpers.ReleaseConnectionEntries(context, new KeyIndexMap<string, Item>(), new object(), true);
     }
 
     public override void InitializeHandlers()

@@ -236,7 +236,7 @@ namespace GoogleSheets
 			JsonObjectMap result = map;
 			return result;
 		}
-		public static void CopyConnectionSettings(JsonWriter request, IDataConnection connection)
+		public static void CopyConnectionSettings(Item request, IDataConnection connection)
 		{
 			// The keep-alive default is written first. An explicit UseHTTPKeepAlive property is
 			// written again further down in this method.
@@ -583,7 +583,7 @@ namespace GoogleSheets
 		/// entries leave gaps. For example, "a=1; b; c=" sends a at index 0 and c at index 2 with
 		/// an empty value.
 		/// </summary>
-		public static void ApplyCookies(string cookies, JsonWriter request)
+		public static void ApplyCookies(string cookies, Item request)
 		{
 			string[] array = ErrorContext.KK(cookies, ';');
 			for (int i = 0; i < array.Length; i++)
@@ -607,7 +607,7 @@ namespace GoogleSheets
 		/// A non-negative index writes an indexed cookie pair. A negative index writes the pair
 		/// through the "#" keys instead.
 		/// </summary>
-		private static void SetCookie(JsonWriter request, string name, string value, int index)
+		private static void SetCookie(Item request, string name, string value, int index)
 		{
 			bool flag = index > -1;
 			if (flag)
@@ -1439,7 +1439,7 @@ namespace GoogleSheets
 			FilterBuilder result = filter;
 			return result;
 		}
-		public static void AddElementMapping(string extraInfoName, JsonWriter request, ColumnInfo column, string pathPrefix)
+		public static void AddElementMapping(string extraInfoName, Item request, ColumnInfo column, string pathPrefix)
 		{
 			string columnName = column.GetColumnName();
 			string text = column.GetExtraInfo(extraInfoName);
@@ -1731,7 +1731,7 @@ namespace GoogleSheets
 				comparison = ComparisonType.BIGGER_EQUAL;
 			}
 		}
-		public static string BuildApiScript(TableInfo table, ColumnInfo[] columns, JsonWriter settings, string getOperation, string postOperation, string mergeOperation, string deleteOperation, string getDeletedOperation, bool escapeNames)
+		public static string BuildApiScript(TableInfo table, ColumnInfo[] columns, Item settings, string getOperation, string postOperation, string mergeOperation, string deleteOperation, string getDeletedOperation, bool escapeNames)
 		{
 			string text = escapeNames ? ErrorContext.fH(table.GetTableName()) : ErrorContext.af(table.GetTableName(), false, true);
 			DescriptionBuilder attributes = new DescriptionBuilder();
@@ -2107,7 +2107,7 @@ namespace GoogleSheets
 				}
 			}
 		}
-		public static void ReleaseConnectionEntries(IRequestContext context, KeyIndexMap<string, JsonWriter> entries, object syncRoot, bool notify)
+		public static void ReleaseConnectionEntries(IRequestContext context, KeyIndexMap<string, Item> entries, object syncRoot, bool notify)
 		{
 			IDataConnection dataConnection = (IDataConnection)context.Hb("connection");
 			string text = dataConnection.GetConnectionProperty("_userconnection");
@@ -2136,7 +2136,7 @@ namespace GoogleSheets
 			bool flag2 = notify;
 			if (flag2)
 			{
-				JsonWriter request = ApiRequestFactory.K();
+				Item request = ApiRequestFactory.K();
 				request.YT("connectionid", text);
 				context.aM(new ConnectionIdEvent(), request);
 			}
@@ -2194,7 +2194,7 @@ namespace GoogleSheets
 				columnIndexes.p(text2, num2);
 			}
 		}
-		public static void MapResultColumns(JsonObjectMap columnIndexes, TableInfo2 columns, JsonWriter input, JsonObjectMap values, string extraInfoName)
+		public static void MapResultColumns(JsonObjectMap columnIndexes, TableInfo2 columns, Item input, JsonObjectMap values, string extraInfoName)
 		{
 			// New columns get indexes after the existing ones. For example, with 3 existing keys
 			// the first added column gets index 3.
@@ -2214,7 +2214,7 @@ namespace GoogleSheets
 				}
 			}
 		}
-		public static void WriteResultInfo(ColumnInfo[] columns, ResultInfoReader writer, StringList2<JsonWriter> results, IRequestContext context, string nextTable)
+		public static void WriteResultInfo(ColumnInfo[] columns, ResultInfoReader writer, StringList2<Item> results, IRequestContext context, string nextTable)
 		{
 			// With no columns, a single id column is used so the result table always has at least
 			// one column.
@@ -2239,8 +2239,8 @@ namespace GoogleSheets
 			// column value is written as an empty string.
 			for (int i = 0; i < results.m(); i++)
 			{
-				JsonWriter result = results.K(i);
-				JsonWriter row = context.lo();
+				Item result = results.K(i);
+				Item row = context.lo();
 				row.YT("ErrorMessage", result.Hr("ErrorMessage"));
 				row.YT("ErrorStatusCode", result.Hr("ErrorStatusCode"));
 				row.YT("ErrorDescription", result.Hr("ErrorDescription"));

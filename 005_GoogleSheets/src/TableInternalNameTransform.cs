@@ -11,7 +11,7 @@ namespace GoogleSheets
             this.tableInfo = SqlApiHelpers.GetColumnSetForConnection((IDataConnection)(ConnectionHandle)a.Hb("connection"), this.tableName);
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
             SqlApiHelpers.MapColumnAliases((JsonObjectMap)(object)a.Ha(), this.tableInfo, "other:internalname");
             // After the first row is mapped, HasRows returns false, so only one row is processed.

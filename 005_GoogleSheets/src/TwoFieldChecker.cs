@@ -6,7 +6,7 @@ namespace GoogleSheets
     /// </summary>
     internal class TwoFieldChecker : EmptyRowFilter
     {
-        public override void OnRow(JsonWriter a)
+        public override void OnRow(Item a)
         {
             this.hasEmptyRows = a.HY().Count <= 2;
         }

@@ -8,7 +8,7 @@ namespace GoogleSheets.Tests {
 	/// definition each, typed from the cells, the configured key first.
 	/// </summary>
 	public class ColumnsTests {
-		private static Dictionary<string, JsonWriter> Columns(JsonWriter settings, JsonWriter[] rows) {
+		private static Dictionary<string, Item> Columns(Item settings, Item[] rows) {
 			RequestContext context = new RequestContext(settings);
 			SchemaRowProcessor schema = new SchemaRowProcessor();
 			schema.Initialize(context);
@@ -17,13 +17,13 @@ namespace GoogleSheets.Tests {
 				schema.ProcessRow(rows[i]);
 			}
 			schema.OnStart(context);
-			Dictionary<string, JsonWriter> result = new Dictionary<string, JsonWriter>();
-			foreach (JsonWriter column in context.GetRows()) result[column.Hr("ColumnName")] = column;
+			Dictionary<string, Item> result = new Dictionary<string, Item>();
+			foreach (Item column in context.GetRows()) result[column.Hr("ColumnName")] = column;
 			return result;
 		}
 
-		private static JsonWriter Settings() {
-			JsonWriter settings = new JsonWriter();
+		private static Item Settings() {
+			Item settings = new Item();
 			settings.YT("header", "true");
 			settings.YT("transform:colcount", "4");
 			settings.YT("PrimaryKey", "id");
@@ -33,9 +33,9 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void ScannedRowsGiveTypedColumnsWithTheKeyFirst() {
-			JsonWriter[] rows = ValuesRowsTests.Read(Settings(), ValuesRowsTests.ValuesRow("First Name", "Age", "Joined"),
+			Item[] rows = ValuesRowsTests.Read(Settings(), ValuesRowsTests.ValuesRow("First Name", "Age", "Joined"),
 				ValuesRowsTests.ValuesRow("Bob", "31", "2020-01-31"), ValuesRowsTests.ValuesRow("Ann", "27", "2021-06-01"));
-			Dictionary<string, JsonWriter> columns = Columns(Settings(), rows);
+			Dictionary<string, Item> columns = Columns(Settings(), rows);
 
 			Assert.Equal(new[] { "id", "first name", "age", "joined" }, new List<string>(columns.Keys).ToArray());
 			Assert.Equal("true", columns["id"].Hr("IsKey"));
@@ -48,11 +48,11 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void SimpleNamesAndNoTypeDetection() {
-			JsonWriter settings = Settings();
+			Item settings = Settings();
 			settings.YT("UseSimpleNames", "true");
 			settings.YT("TypeDetectionScheme", "None");
-			JsonWriter[] rows = ValuesRowsTests.Read(Settings(), ValuesRowsTests.ValuesRow("First Name", "Age"), ValuesRowsTests.ValuesRow("Bob", "31"));
-			Dictionary<string, JsonWriter> columns = Columns(settings, rows);
+			Item[] rows = ValuesRowsTests.Read(Settings(), ValuesRowsTests.ValuesRow("First Name", "Age"), ValuesRowsTests.ValuesRow("Bob", "31"));
+			Dictionary<string, Item> columns = Columns(settings, rows);
 
 			Assert.True(columns.ContainsKey("first_name"));
 			Assert.Equal("first name", columns["first_name"].Hr("other:internalname"));

@@ -7,8 +7,8 @@ namespace GoogleSheets.Tests {
 	/// keeps it back, unless empty rows are to be shown.
 	/// </summary>
 	public class EmptyRowsTests {
-		private static int Pushed(bool showEmptyRows, params JsonWriter[] rows) {
-			JsonWriter settings = new JsonWriter();
+		private static int Pushed(bool showEmptyRows, params Item[] rows) {
+			Item settings = new Item();
 			settings.YT("transform:colcount", "2");
 			settings.YT("showEmptyRows", showEmptyRows ? "true" : "false");
 			RequestContext context = new RequestContext(settings);
@@ -19,7 +19,7 @@ namespace GoogleSheets.Tests {
 			checker.Initialize(context);
 			step.L(columns);
 			step.L(checker);
-			foreach (JsonWriter row in rows) {
+			foreach (Item row in rows) {
 				ConnectionHelpers.CopyParameters(row, context.lM());
 				step.xV(context);
 			}
@@ -28,7 +28,7 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void RowWithoutCellsIsKeptBack() {
-			JsonWriter empty = new JsonWriter();
+			Item empty = new Item();
 			empty.YT("values", null);
 			Assert.Equal(1, Pushed(false, ValuesRowsTests.ValuesRow("a", "b"), empty));
 			Assert.Equal(2, Pushed(true, ValuesRowsTests.ValuesRow("a", "b"), empty));

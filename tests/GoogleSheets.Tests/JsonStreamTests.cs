@@ -16,7 +16,7 @@ namespace GoogleSheets.Tests {
 		}
 
 		private static SimpleDataHandler Feed(string json, int chunk, string[] repeatPaths, out RequestContext context) {
-			JsonWriter settings = new JsonWriter();
+			Item settings = new Item();
 			foreach (string path in repeatPaths) settings.YT("repeatelementxpath#", path);
 			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			context = new RequestContext(settings);
@@ -30,7 +30,7 @@ namespace GoogleSheets.Tests {
 			return writer;
 		}
 
-		private static List<string> Cells(JsonWriter row) {
+		private static List<string> Cells(Item row) {
 			List<string> cells = new List<string>();
 			object value = row.HY()[0];
 			if (value is string) cells.Add((string)value);
@@ -42,7 +42,7 @@ namespace GoogleSheets.Tests {
 		public void ValuesResponseGivesOneRowOfCellsPerArray() {
 			string json = "{\"range\": \"'Sheet 1'!A1:Z1000\", \"majorDimension\": \"ROWS\",\n \"values\": [[\"Name\", \"Age\"], [\"Bob\", \"31\"], [\"Ann \\\"A\\\" \\u00e9\"]]}";
 			// Fed three characters at a time, as a body may arrive in pieces.
-			JsonWriter[] rows = Run(json, 3, "/json/values").GetRows();
+			Item[] rows = Run(json, 3, "/json/values").GetRows();
 			Assert.Equal(3, rows.Length);
 			Assert.Equal(new[] { "Name", "Age" }, Cells(rows[0]));
 			Assert.Equal(new[] { "Bob", "31" }, Cells(rows[1]));
@@ -52,7 +52,7 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void ObjectsAtTheRepeatPathAreRowsOfTheirValues() {
 			string json = "{\"files\": [{\"id\": \"a1\", \"name\": \"Budget\", \"owners\": {\"me\": true}}, {\"id\": \"b2\", \"size\": 10}], \"nextPageToken\": \"t\"}";
-			JsonWriter[] rows = Run(json, 1000, "/json/files/").GetRows();
+			Item[] rows = Run(json, 1000, "/json/files/").GetRows();
 			Assert.Equal(2, rows.Length);
 			Assert.Equal("a1", rows[0].Hr("id"));
 			Assert.Equal("Budget", rows[0].Hr("name"));
@@ -72,7 +72,7 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void AggregateStreamGathersNestedValuesUnderTheirColumn() {
-			JsonWriter settings = new JsonWriter();
+			Item settings = new Item();
 			settings.YT("repeatelementxpath#", "/json/files");
 			settings.YT("elementpath#", "/json/files/id");
 			settings.YT("elementname#", "id");
@@ -91,7 +91,7 @@ namespace GoogleSheets.Tests {
 			writer.WriteChars(json.ToCharArray(), 0, json.Length);
 			writer.Finish();
 
-			JsonWriter[] rows = context.GetRows();
+			Item[] rows = context.GetRows();
 			Assert.Equal(2, rows.Length);
 			Assert.Equal("1", rows[0].Hr("id"));
 			Assert.Equal("[\"a\",\"b\"]", rows[0].Hr("tags"));

@@ -19,7 +19,7 @@ namespace GoogleSheets.Tests {
 		}
 
 		private static RowIterator Start(RequestContext context, string count, bool fail) {
-			JsonWriter item = new JsonWriter();
+			Item item = new Item();
 			item.YT("count", count);
 			if (fail) item.YT("fail", "true");
 			RowIterator rows = context.aZ(new Numbers(), item);
@@ -31,10 +31,10 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void RowsComeInOrderThroughASmallBuffer() {
-			RequestContext context = new RequestContext(new JsonWriter());
+			RequestContext context = new RequestContext(new Item());
 			RowIterator rows = Start(context, "4", false);
 			while (rows.HV()) rows.bP(context);
-			JsonWriter[] read = context.GetRows();
+			Item[] read = context.GetRows();
 			Assert.Equal(4, read.Length);
 			Assert.Equal("1", read[0].Hr("n"));
 			Assert.Equal("4", read[3].Hr("n"));
@@ -42,7 +42,7 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void FailureOfTheOperationIsThrownAfterItsRows() {
-			RequestContext context = new RequestContext(new JsonWriter());
+			RequestContext context = new RequestContext(new Item());
 			RowIterator rows = Start(context, "1", true);
 			Assert.True(rows.HV());
 			ApiException error = Assert.Throws<ApiException>(() => rows.HV());

@@ -8,19 +8,19 @@ namespace GoogleSheets.Tests {
 	/// the keyed writer takes the first row as the header that names the columns.
 	/// </summary>
 	public class ValuesRowsTests {
-		internal static JsonWriter ValuesRow(params string[] cells) {
-			JsonWriter row = new JsonWriter();
+		internal static Item ValuesRow(params string[] cells) {
+			Item row = new Item();
 			foreach (string cell in cells) row.YT("values#", cell);
 			return row;
 		}
 
-		internal static JsonWriter[] Read(JsonWriter settings, params JsonWriter[] rows) {
+		internal static Item[] Read(Item settings, params Item[] rows) {
 			RequestContext context = new RequestContext(settings);
 			ColumnWriter columns = new ColumnWriter();
 			KeyedRowWriter keyed = new KeyedRowWriter(new KeyIndexMap<string, string>());
 			columns.Initialize(context);
 			keyed.Initialize(context);
-			foreach (JsonWriter row in rows) {
+			foreach (Item row in rows) {
 				columns.ProcessRow(row);
 				keyed.ProcessRow(row);
 			}
@@ -29,21 +29,21 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void HeaderRowNamesTheColumnsOfTheRowsAfterIt() {
-			JsonWriter settings = new JsonWriter();
+			Item settings = new Item();
 			settings.YT("header", "true");
 			settings.YT("NullValueMode", "ReadAsNull");
 			// The column set of the sheet: Id and the three columns.
 			settings.YT("transform:colcount", "4");
-			JsonWriter[] rows = Read(settings, ValuesRow("Name", "Age", "Name"), ValuesRow("Bob", "31", "Robert"), ValuesRow("Ann"));
+			Item[] rows = Read(settings, ValuesRow("Name", "Age", "Name"), ValuesRow("Bob", "31", "Robert"), ValuesRow("Ann"));
 
-			JsonWriter bob = rows[1];
+			Item bob = rows[1];
 			Assert.Equal("2", bob.Hr("id"));
 			Assert.Equal("Bob", bob.Hr("name"));
 			Assert.Equal("31", bob.Hr("Age"));
 			Assert.Equal("Robert", bob.Hr("name1"));
 
 			// A short row is padded to the column count with nulls (NullValueMode ReadAsNull).
-			JsonWriter ann = rows[2];
+			Item ann = rows[2];
 			Assert.Equal("3", ann.Hr("id"));
 			Assert.Equal("Ann", ann.Hr("name"));
 			Assert.Null(ann.Hr("age"));
@@ -52,11 +52,11 @@ namespace GoogleSheets.Tests {
 
 		[Fact]
 		public void EmptyCellsReadAsEmptyTextWhenAskedTo() {
-			JsonWriter settings = new JsonWriter();
+			Item settings = new Item();
 			settings.YT("header", "true");
 			settings.YT("NullValueMode", "ReadAsEmpty");
 			settings.YT("transform:colcount", "4");
-			JsonWriter[] rows = Read(settings, ValuesRow("A", "B", "C"), ValuesRow("", "x"));
+			Item[] rows = Read(settings, ValuesRow("A", "B", "C"), ValuesRow("", "x"));
 			Assert.Equal("", rows[1].Hr("a"));
 			Assert.Equal("x", rows[1].Hr("b"));
 			Assert.Equal("", rows[1].Hr("c"));

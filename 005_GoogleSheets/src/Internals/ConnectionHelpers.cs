@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	/// the form the column metadata rows take (ColumnName, TableName, Ordinal, DataTypeName, ...).
 	/// </summary>
 	internal static partial class ConnectionHelpers {
-		public static void CopyParameters(JsonWriter from, JsonWriter to) {
+		public static void CopyParameters(Item from, Item to) {
 			foreach (string name in from.HP()) {
 				int count = from.HG(name);
 				ObjectList list = from.HY()[(int)from.Ha().O(name)] as ObjectList;

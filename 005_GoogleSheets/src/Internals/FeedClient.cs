@@ -80,7 +80,7 @@ namespace GoogleSheets {
 		}
 
 		private void Row(XmlElement entry, string path) {
-			JsonWriter row = context.lM();
+			Item row = context.lM();
 			Values(row, entry, path, entry.Name);
 			foreach (XmlNode child in entry.ChildNodes) if (child is XmlElement) row.YT("xml:repeatelementorder#", child.Name);
 			Descendants(row, entry, path);
@@ -89,7 +89,7 @@ namespace GoogleSheets {
 			else context.le();
 		}
 
-		private void Descendants(JsonWriter row, XmlElement parent, string path) {
+		private void Descendants(Item row, XmlElement parent, string path) {
 			foreach (XmlNode node in parent.ChildNodes) {
 				XmlElement child = node as XmlElement;
 				if (child == null) continue;
@@ -99,7 +99,7 @@ namespace GoogleSheets {
 			}
 		}
 
-		private void Values(JsonWriter row, XmlElement element, string path, string name) {
+		private void Values(Item row, XmlElement element, string path, string name) {
 			if (!element.HasChildNodes || element.FirstChild is XmlText || element.FirstChild is XmlCDataSection) {
 				if (element.ChildNodes.Count <= 1) row.YT(Name(path, name), element.InnerText);
 			}

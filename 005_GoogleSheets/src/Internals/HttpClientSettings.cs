@@ -16,7 +16,7 @@ namespace GoogleSheets {
 		public HttpClientSettings() { }
 
 		/// <summary>Takes the URL of a request's settings item ("url").</summary>
-		public HttpClientSettings(JsonWriter settings) {
+		public HttpClientSettings(Item settings) {
 			if (settings != null && !ErrorContext.fY(settings.Hr("url"))) age = settings.Hr("url");
 		}
 

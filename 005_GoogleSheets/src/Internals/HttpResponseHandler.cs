@@ -75,7 +75,7 @@ namespace GoogleSheets {
 
 		/// <summary>A row the reader made in the context's output row: the steps shape it, then it is pushed.</summary>
 		public void xV(IRequestContext context) {
-			JsonWriter row = context.lM();
+			Item row = context.lM();
 			for (int i = 0; i < steps.GetCount(); i++) {
 				IValueWriter step = steps.ItemAt(i);
 				step.OnRow(row);

@@ -216,7 +216,7 @@ namespace GoogleSheets {
 		protected internal virtual void Flush() {
 			while (o.q()) {
 				m();
-				JsonWriter row = h.lM();
+				Item row = h.lM();
 				row.He(true);
 				row.bc(o.F());
 				row.HZ(o.u());

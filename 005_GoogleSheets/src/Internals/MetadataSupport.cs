@@ -199,8 +199,8 @@ namespace GoogleSheets {
 	/// ones the query names, in its order), a value is read as its column's type.
 	/// </summary>
 	internal sealed class MetadataResultSet : RowResultSet {
-		public MetadataResultSet(ExpressionList<JsonWriter> rows, SqlQueryStatement select, IConnectionHost host, ResultTypeFilter filter)
-			: base(Choose(select, host), new List<JsonWriter>(rows)) { }
+		public MetadataResultSet(ExpressionList<Item> rows, SqlQueryStatement select, IConnectionHost host, ResultTypeFilter filter)
+			: base(Choose(select, host), new List<Item>(rows)) { }
 
 		private static ColumnInfo[] Choose(SqlQueryStatement select, IConnectionHost host) {
 			TableInfo2 all = new TableInfo2(host.GetColumns(null, null, select.GetTableName()));
@@ -229,7 +229,7 @@ namespace GoogleSheets {
 		public ResultRowName(string prefix, RowDefinition definition) { Prefix = prefix; Definition = definition; }
 	}
 
-	internal sealed class ResultRowSet : JsonWriter {
+	internal sealed class ResultRowSet : Item {
 		public ResultRowSet(ResultRowName name, bool readOnly) {
 			string[] names = new string[name.Definition.Values.Count];
 			foreach (DictionaryEntry e in name.Definition.Map) {
@@ -244,11 +244,11 @@ namespace GoogleSheets {
 	/// <summary>The last INSERT, UPDATE or DELETE of a connection: its table, the rows the service gave back, its batch id and statement.</summary>
 	internal sealed class BatchInfo {
 		private readonly SqlTable table;
-		private readonly ExpressionList<JsonWriter> results;
+		private readonly ExpressionList<Item> results;
 		private readonly string batchId;
 		private readonly SqlParser query;
 
-		public BatchInfo(SqlTable table, ExpressionList<JsonWriter> results, string batchId, SqlParser query) {
+		public BatchInfo(SqlTable table, ExpressionList<Item> results, string batchId, SqlParser query) {
 			this.table = table;
 			this.results = results;
 			this.batchId = batchId;
@@ -256,7 +256,7 @@ namespace GoogleSheets {
 		}
 
 		public SqlTable GetTable() { return table; }
-		public ExpressionList<JsonWriter> GetResults() { return results; }
+		public ExpressionList<Item> GetResults() { return results; }
 		public string GetBatchId() { return batchId; }
 		public SqlParser GetQuery() { return query; }
 	}

@@ -14,7 +14,7 @@ namespace GoogleSheets {
 	internal abstract class OperationContext : IApiMethod {
 		protected internal IRequestContext P;
 		protected internal ConnectionHandle u;
-		protected internal JsonWriter dbf;
+		protected internal Item dbf;
 		protected internal TableInfo2 dbg = new TableInfo2();
 		protected internal string dbh;
 		protected internal SheetsConnectorSetup dbi;
@@ -24,7 +24,7 @@ namespace GoogleSheets {
 		protected internal string M;
 		protected internal string N = "/";
 		protected internal string J = "get";
-		protected internal ExpressionList<JsonWriter> U = new ExpressionList<JsonWriter>();
+		protected internal ExpressionList<Item> U = new ExpressionList<Item>();
 		protected internal RequestSettings s;
 
 		public void Execute(IRequestContext context) {
@@ -57,23 +57,23 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Sends the request of the settings through the step; each row it gives becomes the output row the listener takes.</summary>
-		protected internal void t(IApiMethod step, JsonWriter request, object listener, RequestSettings settings) {
+		protected internal void t(IApiMethod step, Item request, object listener, RequestSettings settings) {
 			WriteSettings(request, settings);
 			IRowSource sink = listener as IRowSource;
 			P.xV(step, request, sink == null ? null : new RowForwarder(P, sink));
 		}
 
 		/// <summary>Sends the request of the settings through the step; its rows are pushed as the operation's.</summary>
-		protected internal void F(IApiMethod step, JsonWriter request, RequestSettings settings) {
+		protected internal void F(IApiMethod step, Item request, RequestSettings settings) {
 			WriteSettings(request, settings);
-			foreach (JsonWriter row in P.ao(step, request)) {
+			foreach (Item row in P.ao(step, request)) {
 				ConnectionHelpers.CopyParameters(row, P.lM());
 				P.le();
 			}
 		}
 
 		/// <summary>Writes the URL, method and read paths of the settings into the request item, as the HTTP step reads them.</summary>
-		internal static void WriteSettings(JsonWriter request, RequestSettings settings) {
+		internal static void WriteSettings(Item request, RequestSettings settings) {
 			if (settings == null) return;
 			if (!ErrorContext.fY(settings.GetUrl())) request.YT("url", settings.GetUrl());
 			if (!ErrorContext.fY(settings.GetRequestType())) request.YT("requesttype", settings.GetRequestType());
@@ -96,7 +96,7 @@ namespace GoogleSheets {
 			private readonly IRequestContext context;
 			private readonly IRowSource sink;
 			public RowForwarder(IRequestContext context, IRowSource sink) { this.context = context; this.sink = sink; }
-			public void ProcessRow(JsonWriter row) {
+			public void ProcessRow(Item row) {
 				ConnectionHelpers.CopyParameters(row, context.lM());
 				sink.ProcessRow(row);
 			}
@@ -130,14 +130,14 @@ namespace GoogleSheets {
 	/// row to a table, p gives its rows and m tells whether a table of that name is kept.
 	/// </summary>
 	internal class ResultInfoReader {
-		private readonly KeyIndexMap<string, ExpressionList<JsonWriter>> rows = new KeyIndexMap<string, ExpressionList<JsonWriter>>(StringComparer.OrdinalIgnoreCase);
+		private readonly KeyIndexMap<string, ExpressionList<Item>> rows = new KeyIndexMap<string, ExpressionList<Item>>(StringComparer.OrdinalIgnoreCase);
 		private readonly KeyIndexMap<string, ColumnInfo[]> columns = new KeyIndexMap<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
 		private string current;
 
 		public void X(string table) {
 			lock (this) {
 				current = table;
-				if (table != null && !rows.ContainsKey(table)) rows.R(table, new ExpressionList<JsonWriter>());
+				if (table != null && !rows.ContainsKey(table)) rows.R(table, new ExpressionList<Item>());
 			}
 		}
 
@@ -145,13 +145,13 @@ namespace GoogleSheets {
 			lock (this) {
 				if (current == null) throw new InvalidOperationException("No table is chosen.");
 				columns.R(current, tableColumns);
-				rows.R(current, new ExpressionList<JsonWriter>());
+				rows.R(current, new ExpressionList<Item>());
 			}
 		}
 
-		public void R(string table, JsonWriter row) {
+		public void R(string table, Item row) {
 			lock (this) {
-				if (!rows.ContainsKey(table)) rows.R(table, new ExpressionList<JsonWriter>());
+				if (!rows.ContainsKey(table)) rows.R(table, new ExpressionList<Item>());
 				rows.m(table).Add(row);
 			}
 		}
@@ -160,18 +160,18 @@ namespace GoogleSheets {
 			lock (this) return table != null && rows.ContainsKey(table);
 		}
 
-		public JsonWriter[] p(string table) {
+		public Item[] p(string table) {
 			lock (this) {
-				if (table == null || !rows.ContainsKey(table)) return new JsonWriter[0];
-				ExpressionList<JsonWriter> list = rows.m(table);
-				JsonWriter[] result = new JsonWriter[list.GetCount()];
+				if (table == null || !rows.ContainsKey(table)) return new Item[0];
+				ExpressionList<Item> list = rows.m(table);
+				Item[] result = new Item[list.GetCount()];
 				for (int i = 0; i < result.Length; i++) result[i] = list.ItemAt(i);
 				return result;
 			}
 		}
 
 		/// <summary>A kept table as a result set (its columns and rows).</summary>
-		public IResultSet Execute(string table) { return new RowResultSet(GetColumns(table), new System.Collections.Generic.List<JsonWriter>(p(table))); }
+		public IResultSet Execute(string table) { return new RowResultSet(GetColumns(table), new System.Collections.Generic.List<Item>(p(table))); }
 
 		public ColumnInfo[] GetColumns(string table) {
 			lock (this) return table != null && columns.ContainsKey(table) ? columns.m(table) : null;
@@ -186,28 +186,28 @@ namespace GoogleSheets {
 	/// each record the step gives goes through PrepareRecord before it is pushed.
 	/// </summary>
 	internal class SheetsOperation : IApiMethod {
-		protected internal virtual void PrepareRequest(JsonWriter request) {
+		protected internal virtual void PrepareRequest(Item request) {
 		}
 
-		protected internal virtual void PrepareRecord(JsonWriter record) {
+		protected internal virtual void PrepareRecord(Item record) {
 		}
 
 		public void Execute(IRequestContext context) {
-			JsonWriter request = context.lo();
+			Item request = context.lo();
 			ConnectionHelpers.CopyParameters(context.lG(), request);
 			PrepareRequest(request);
 			string name = request.Hr("Operation");
 			IApiMethod operation = Resolve(name, request);
 			if (operation == null)
 				throw new ApiException("500", "The operation [" + name + "] is not supported.");
-			foreach (JsonWriter record in context.ao(operation, request)) {
+			foreach (Item record in context.ao(operation, request)) {
 				PrepareRecord(record);
 				ConnectionHelpers.CopyParameters(record, context.lM());
 				context.le();
 			}
 		}
 
-		private static IApiMethod Resolve(string name, JsonWriter request) {
+		private static IApiMethod Resolve(string name, Item request) {
 			if (ErrorContext.fY(name)) return null;
 			switch (name.ToLowerInvariant()) {
 				case "googleauthgetoauthauthorizationurl": return new OAuthUrlHandler();
@@ -257,10 +257,10 @@ namespace GoogleSheets {
 
 		public string A(string file) { return System.IO.File.ReadAllText(Environment.ExpandEnvironmentVariables(file)); }
 
-		public System.Collections.Generic.IList<JsonWriter> R(string script) {
-			System.Collections.Generic.List<JsonWriter> rows = new System.Collections.Generic.List<JsonWriter>();
+		public System.Collections.Generic.IList<Item> R(string script) {
+			System.Collections.Generic.List<Item> rows = new System.Collections.Generic.List<Item>();
 			foreach (System.Text.RegularExpressions.Match element in Element.Matches(script ?? "")) {
-				JsonWriter row = new JsonWriter();
+				Item row = new Item();
 				row.YT("info:type", element.Groups[1].Value == "attr" ? "data" : "input");
 				foreach (System.Text.RegularExpressions.Match pair in Pair.Matches(element.Groups[2].Value)) {
 					string name = pair.Groups[1].Value;
@@ -298,7 +298,7 @@ namespace GoogleSheets {
 		/// A value to write to a cell: a date and time in ISO form (2024-01-31T10:20:00) is written
 		/// the way a sheet reads a date it is given (2024-01-31 10:20:00); other values stay.
 		/// </summary>
-		public static string FormatDate(JsonWriter settings, string value) {
+		public static string FormatDate(Item settings, string value) {
 			DateTime date;
 			if (value != null && value.Length >= 19 && value[10] == 'T' &&
 				DateTime.TryParse(value, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.RoundtripKind, out date))
@@ -307,8 +307,8 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The row an UPDATE writes: each SET column with its value, and the key column with the key value.</summary>
-		public static JsonWriter[] BuildRowParams(SqlParser parser, string keyName, string keyValue) {
-			JsonWriter row = new JsonWriter();
+		public static Item[] BuildRowParams(SqlParser parser, string keyName, string keyValue) {
+			Item row = new Item();
 			SqlCollectionEnum<SqlColumn> columns = parser.GetStatement().GetColumns().GetEnumerator();
 			try {
 				while (columns.MoveNext()) {
@@ -322,7 +322,7 @@ namespace GoogleSheets {
 				columns.Dispose();
 			}
 			row.YT(keyName, keyValue);
-			return new JsonWriter[] { row };
+			return new Item[] { row };
 		}
 	}
 }

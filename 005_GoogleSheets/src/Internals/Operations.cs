@@ -15,18 +15,18 @@ namespace GoogleSheets {
 		int Ha(string name);
 		void ar(string name, string value);
 		void le();
-		JsonWriter lG();
-		JsonWriter lM();
-		JsonWriter lo();
+		Item lG();
+		Item lM();
+		Item lo();
 		void aG(string title, object details);
 		object Hb(string name);
 		void ae(string name, object value);
-		void xV(IApiMethod operation, JsonWriter item, object listener);
-		void UU(IApiMethod operation, JsonWriter item, object listener, object options);
-		JsonWriter[] ao(IApiMethod operation, JsonWriter item);
-		void aM(IApiMethod operation, JsonWriter item);
-		JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener);
-		RowIterator aZ(IApiMethod operation, JsonWriter item);
+		void xV(IApiMethod operation, Item item, object listener);
+		void UU(IApiMethod operation, Item item, object listener, object options);
+		Item[] ao(IApiMethod operation, Item item);
+		void aM(IApiMethod operation, Item item);
+		Item[] xN(IApiMethod operation, Item item, object listener);
+		RowIterator aZ(IApiMethod operation, Item item);
 	}
 
 	/// <summary>An operation: it runs in a request context.</summary>
@@ -36,18 +36,18 @@ namespace GoogleSheets {
 
 	/// <summary>An operation that takes the rows of its response one at a time.</summary>
 	internal interface IRowSource {
-		void ProcessRow(JsonWriter row);
+		void ProcessRow(Item row);
 	}
 
 	/// <summary>A step of the response pipeline (ResultStep): it is set up with the context and shapes each row.</summary>
 	internal interface IValueWriter {
 		void OnStart(IRequestContext context);
 		void Initialize(IRequestContext context);
-		void OnRow(JsonWriter row);
+		void OnRow(Item row);
 		bool HasRows();
 		bool HasHeader();
 		bool HasFooter();
-		void ProcessRow(JsonWriter row);
+		void ProcessRow(Item row);
 	}
 
 	/// <summary>

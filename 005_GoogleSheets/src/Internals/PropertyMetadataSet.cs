@@ -11,7 +11,7 @@ namespace GoogleSheets {
 	internal sealed class PropertyMetadataSet {
 		public const int DefaultFlags = 0;
 		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
-		private readonly List<JsonWriter> rows = new List<JsonWriter>();
+		private readonly List<Item> rows = new List<Item>();
 		private bool complete;
 
 		public PropertyMetadataSet(string[] metadata) {
@@ -25,7 +25,7 @@ namespace GoogleSheets {
 
 		public void AddRow(string[] entries, int flags) {
 			if (complete) throw new InvalidOperationException("The property set is complete.");
-			JsonWriter row = new JsonWriter();
+			Item row = new Item();
 			for (int i = 0; i < Columns.Length; i++) row.YT(Columns[i], i < entries.Length ? entries[i] : null);
 			rows.Add(row);
 		}
@@ -34,7 +34,7 @@ namespace GoogleSheets {
 		public void Complete() { complete = true; }
 
 		public int Count() { return rows.Count; }
-		public JsonWriter GetRow(int index) { return rows[index]; }
-		public ExpressionList<JsonWriter> GetRows() { return new List<JsonWriter>(rows); }
+		public Item GetRow(int index) { return rows[index]; }
+		public ExpressionList<Item> GetRows() { return new List<Item>(rows); }
 	}
 }

@@ -10,17 +10,17 @@ namespace GoogleSheets {
 	/// that shares the objects and the log.
 	/// </summary>
 	internal class RequestContext : IRequestContext {
-		private readonly JsonWriter input;
+		private readonly Item input;
 		private readonly Hashtable objects;
 		private readonly List<KeyValuePair<string, object>> log;
 		private readonly object listener;
-		private readonly List<JsonWriter> rows = new List<JsonWriter>();
-		private JsonWriter current = new JsonWriter();
+		private readonly List<Item> rows = new List<Item>();
+		private Item current = new Item();
 
-		public RequestContext(JsonWriter input) : this(input, new Hashtable(StringComparer.OrdinalIgnoreCase), new List<KeyValuePair<string, object>>(), null) { }
+		public RequestContext(Item input) : this(input, new Hashtable(StringComparer.OrdinalIgnoreCase), new List<KeyValuePair<string, object>>(), null) { }
 
-		private RequestContext(JsonWriter input, Hashtable objects, List<KeyValuePair<string, object>> log, object listener) {
-			this.input = input ?? new JsonWriter();
+		private RequestContext(Item input, Hashtable objects, List<KeyValuePair<string, object>> log, object listener) {
+			this.input = input ?? new Item();
 			this.objects = objects;
 			this.log = log;
 			this.listener = listener;
@@ -31,40 +31,40 @@ namespace GoogleSheets {
 		/// <summary>How many values an input has.</summary>
 		public int Ha(string name) { return input.HG(name); }
 		public void ar(string name, string value) { current.YT(name, value); }
-		public JsonWriter lG() { return input; }
-		public JsonWriter lM() { return current; }
-		public JsonWriter lo() { return new JsonWriter(); }
+		public Item lG() { return input; }
+		public Item lM() { return current; }
+		public Item lo() { return new Item(); }
 		public object Hb(string name) { return objects[name]; }
 		public void ae(string name, object value) { objects[name] = value; }
 		public void aG(string title, object details) { log.Add(new KeyValuePair<string, object>(title, details)); }
 
 		/// <summary>Pushes the output row: a listener that takes rows gets it, otherwise it is kept.</summary>
 		public void le() {
-			JsonWriter row = current;
-			current = new JsonWriter();
+			Item row = current;
+			current = new Item();
 			IRowSource sink = listener as IRowSource;
 			if (sink != null) sink.ProcessRow(row);
 			else rows.Add(row);
 		}
 
 		/// <summary>The rows pushed so far.</summary>
-		public JsonWriter[] GetRows() { return rows.ToArray(); }
+		public Item[] GetRows() { return rows.ToArray(); }
 
 		/// <summary>The log entries written so far (title and details).</summary>
 		public IList<KeyValuePair<string, object>> GetLog() { return log; }
 
-		private RequestContext Run(IApiMethod operation, JsonWriter item, object rowListener) {
+		private RequestContext Run(IApiMethod operation, Item item, object rowListener) {
 			RequestContext child = new RequestContext(item, objects, log, rowListener);
 			operation.Execute(child);
 			return child;
 		}
 
-		public void xV(IApiMethod operation, JsonWriter item, object listener) { Run(operation, item, listener); }
+		public void xV(IApiMethod operation, Item item, object listener) { Run(operation, item, listener); }
 		/// <summary>Runs an operation on an item, its rows to the listener (xV; no caller gives options).</summary>
-		public void UU(IApiMethod operation, JsonWriter item, object listener, object options) { Run(operation, item, listener); }
-		public JsonWriter[] ao(IApiMethod operation, JsonWriter item) { return Run(operation, item, null).GetRows(); }
-		public void aM(IApiMethod operation, JsonWriter item) { Run(operation, item, null); }
-		public JsonWriter[] xN(IApiMethod operation, JsonWriter item, object listener) { return Run(operation, item, listener).GetRows(); }
-		public RowIterator aZ(IApiMethod operation, JsonWriter item) { return new RowIterator(delegate(object rowListener) { Run(operation, item, rowListener); }); }
+		public void UU(IApiMethod operation, Item item, object listener, object options) { Run(operation, item, listener); }
+		public Item[] ao(IApiMethod operation, Item item) { return Run(operation, item, null).GetRows(); }
+		public void aM(IApiMethod operation, Item item) { Run(operation, item, null); }
+		public Item[] xN(IApiMethod operation, Item item, object listener) { return Run(operation, item, listener).GetRows(); }
+		public RowIterator aZ(IApiMethod operation, Item item) { return new RowIterator(delegate(object rowListener) { Run(operation, item, rowListener); }); }
 	}
 }

@@ -86,12 +86,12 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>The rows a ResultWriter read; d counts them.</summary>
-	internal sealed class RowList : ExpressionList<JsonWriter> {
+	internal sealed class RowList : ExpressionList<Item> {
 		public int d() { return GetCount(); }
 	}
 
 	/// <summary>A context of its own for a reader whose rows are only looked at (the aggregate row step): A gives it.</summary>
 	internal sealed class DetachedContextFactory {
-		public IRequestContext A() { return new RequestContext(new JsonWriter()); }
+		public IRequestContext A() { return new RequestContext(new Item()); }
 	}
 }

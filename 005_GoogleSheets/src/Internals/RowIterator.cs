@@ -16,9 +16,9 @@ namespace GoogleSheets {
 		private int timeout = 300;
 		private int capacity = 1000;
 		private int threads = 1;
-		private BlockingCollection<JsonWriter> buffer;
+		private BlockingCollection<Item> buffer;
 		private Exception failure;
-		private JsonWriter row;
+		private Item row;
 
 		public RowIterator(Action<object> run) { this.run = run; }
 
@@ -26,7 +26,7 @@ namespace GoogleSheets {
 		public void ba(int rows) { capacity = rows; }
 		public void bY(int count) { threads = count; }
 
-		public void ProcessRow(JsonWriter row) { buffer.Add(row); }
+		public void ProcessRow(Item row) { buffer.Add(row); }
 
 		public bool HV() {
 			if (buffer == null) Start();
@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		}
 
 		private void Start() {
-			buffer = threads > 0 ? new BlockingCollection<JsonWriter>(Math.Max(capacity, 1)) : new BlockingCollection<JsonWriter>();
+			buffer = threads > 0 ? new BlockingCollection<Item>(Math.Max(capacity, 1)) : new BlockingCollection<Item>();
 			if (threads <= 0) {
 				Produce();
 				return;

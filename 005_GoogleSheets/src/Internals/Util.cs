@@ -175,7 +175,7 @@ namespace GoogleSheets {
 		public static object aV(string value) { return value == null ? null : value.Replace("\r\n", " ").Replace('\n', ' ').Replace('\r', ' '); }
 
 		/// <summary>Copies the values of one item into another; without overwrite a value already set stays.</summary>
-		public static void az(JsonWriter from, JsonWriter to, bool overwrite) {
+		public static void az(Item from, Item to, bool overwrite) {
 			if (from == null || to == null) return;
 			foreach (string name in from.HP()) {
 				if (overwrite || to.HG(name) == 0) to.SetRaw(name, from.GetRaw(name));
@@ -204,7 +204,7 @@ namespace GoogleSheets {
 		/// wait (errormaxreqretries, errorretrywaittime). The paths stay as written, in the
 		/// response format named last.
 		/// </summary>
-		public static void R(JsonWriter settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
+		public static void R(Item settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
 			foreach (string path in messagePaths ?? new string[0]) settings.YT("errormessagepath#", path);
 			foreach (string path in codePaths ?? new string[0]) settings.YT("errorcodepath#", path);
 			if (retryValues != null && statusPaths != null && statusPaths.Length > 0) {

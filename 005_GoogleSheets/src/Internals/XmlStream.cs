@@ -225,7 +225,7 @@ namespace GoogleSheets {
 			JsonObjectMap names;
 			while (j.Take(out values, out names)) {
 				rows++;
-				JsonWriter row = h.lM();
+				Item row = h.lM();
 				row.He(true);
 				row.bc(values);
 				row.HZ(names);

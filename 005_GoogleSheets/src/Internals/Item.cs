@@ -12,7 +12,7 @@ namespace GoogleSheets {
 	/// that name, HG counts a name's values and Yk reads one of them. HZ and bc replace the name map
 	/// and the values, so a row can be renamed or refilled as a whole.
 	/// </summary>
-	internal class JsonWriter {
+	internal class Item {
 		private ObjectList values = new ObjectList();
 		private JsonObjectMap names = NewNameMap();
 		private bool indexed;
@@ -202,7 +202,7 @@ namespace GoogleSheets {
 
 	/// <summary>Makes the items that operations fill.</summary>
 	internal static class ApiRequestFactory {
-		public static JsonWriter K() { return new JsonWriter(); }
-		public static JsonWriter CreateRow() { return new JsonWriter(); }
+		public static Item K() { return new Item(); }
+		public static Item CreateRow() { return new Item(); }
 	}
 }
