@@ -131,7 +131,7 @@ namespace GoogleSheets {
         /// </summary>
         public static string ToColumnLetters(Int32 index) {
             Int32 dividend = index + 1;
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             Int32 modulo;
             while (dividend > 0) {
                 modulo = (dividend - 1) % 26;
@@ -181,7 +181,7 @@ namespace GoogleSheets {
             endColumnIndex = ToColumnNumber(newVal);
         }
         public string ToA1Notation() {
-            DescriptionBuilder w = new DescriptionBuilder(this.GetStartColumnLetters());
+            TextBuilder w = new TextBuilder(this.GetStartColumnLetters());
             // A row of 0 means no row was given and is left out, so whole-column ranges print as
             // "B:D".
             if (GetStartRowIndex() > 0) w.bH(GetStartRowIndex());

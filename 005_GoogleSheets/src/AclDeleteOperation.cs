@@ -59,7 +59,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Delete an entry from the ACL of Google Docs.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

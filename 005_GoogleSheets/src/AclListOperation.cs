@@ -78,7 +78,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Get all ACL entries of the ACL for a document, file, or collection.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -191,7 +191,7 @@ namespace GoogleSheets
         /// </summary>
         public string GetDescription()
 		{
-            DescriptionBuilder m = new DescriptionBuilder();
+            TextBuilder m = new TextBuilder();
 			m.Append("<mirorel:info desc='Get an activity.'>");
 			m.Append(GoogleServiceBase.NamespaceDeclarationXml);
 			m.Append(GoogleServiceBase.AuthTokenInputXml);

@@ -201,7 +201,7 @@ namespace GoogleSheets
         /// </summary>
         public string GetDescription()
 		{
-            DescriptionBuilder m = new DescriptionBuilder();
+            TextBuilder m = new TextBuilder();
 			m.Append("<mirorel:info desc='List all of the activities in the specified collection for a particular user.'>");
 			m.Append(GoogleServiceBase.NamespaceDeclarationXml);
 			m.Append(GoogleServiceBase.AuthTokenInputXml);

@@ -65,7 +65,7 @@ else throw new ParameterMissingException(response);
 
 
 public string GetManifest(){
-DescriptionBuilder builder  = new DescriptionBuilder();
+TextBuilder builder  = new TextBuilder();
 builder.bH("<mirorel:info desc='Add a new row to a Google worksheet. Note that this only works with worksheets containing column headers.'>");
 builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
 builder.bH(GoogleServiceBase.AuthTokenInputXml);

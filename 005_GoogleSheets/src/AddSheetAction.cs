@@ -76,7 +76,7 @@ namespace GoogleSheets {
             }
          }
 
-         DescriptionBuilder sb = new DescriptionBuilder();
+         TextBuilder sb = new TextBuilder();
          sb.bH("{\"requests\":[{\"addSheet\":{\"properties\":{");
          sb.bH(SheetsFormatter.BuildJsonPair("title", sTitle, true));
          sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));

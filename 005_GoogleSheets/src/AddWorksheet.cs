@@ -3,7 +3,7 @@ using System;
 namespace GoogleSheets{
 internal class AddWorksheet: GoogleSheetsBase, IApiMethod{
 public string GetManifest(){
-	DescriptionBuilder builder = new DescriptionBuilder();
+	TextBuilder builder = new TextBuilder();
 builder.bH("<mirorel:info desc='Add a worksheet to an exisitng Google spreadsheet.'>");
 builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 builder.bH(GoogleServiceBase.AuthTokenInputXml);

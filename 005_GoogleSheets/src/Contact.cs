@@ -459,7 +459,7 @@ namespace GoogleSheets {
         /// itself does not enforce fullname or the defaults listed here.
         /// </summary>
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Creates a google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input name=fullname                     desc='The fullname of the contact.'  req=true/>");
             k.bH("<input name=nickname                     desc='The nickname of the contact.' />");
@@ -506,7 +506,7 @@ namespace GoogleSheets {
         public void Execute(IRequestContext context) { if (ErrorContext.s()) { ErrorContext.OU(context, null); } UpdateContact(context); }
 
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Deletes a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
             k.bH("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
@@ -533,7 +533,7 @@ namespace GoogleSheets {
         }
 
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Gets a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input name=selflink                     desc='The self link of the contact to get.'  req=true/>");
             k.bH("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");

@@ -41,7 +41,7 @@ namespace GoogleSheets
 		/// </summary>
 		public System.String ToXml()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.Append("<atom:entry xmlns:atom='http://www.w3.org/2005/Atom' xmlns:gContact='http://schemas.google.com/contact/2008' xmlns:gd='http://schemas.google.com/g/2005'>");
 			builder.Append("<atom:category scheme='http://schemas.google.com/g/2005#kind' term='http://schemas.google.com/contact/2008#contact' />");
 			builder.Append("<gd:name>");

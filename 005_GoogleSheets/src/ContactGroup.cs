@@ -54,7 +54,7 @@ namespace GoogleSheets
 		}
 		public string ToXml()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.Append("<atom:entry xmlns:atom='http://www.w3.org/2005/Atom' xmlns:gd='http://schemas.google.com/g/2005'>");
 			builder.Append("<atom:category scheme='http://schemas.google.com/g/2005#kind' term='http://schemas.google.com/contact/2008#group'/>");
 			builder.Append("<atom:title type='text'>" + ErrorContext.EscapeXml(this.title) + "</atom:title>");

@@ -437,7 +437,7 @@ namespace GoogleSheets
 
 		public string GetInfo()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Updates a Google contact.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.AuthTokenInputXml);

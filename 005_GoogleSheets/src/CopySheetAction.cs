@@ -29,7 +29,7 @@ namespace GoogleSheets {
             ErrorContext.OV(sSheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "SheetId"));
             ErrorContext.OV(destSpreadsheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "DestinationSpreadsheetId"));
 
-            DescriptionBuilder sb = new DescriptionBuilder();
+            TextBuilder sb = new TextBuilder();
             // The destination id is concatenated into the body as it stands, with no escaping.
             sb.bH("{\r\n\"destinationSpreadsheetId\": \"" + destSpreadsheetId + "\"\r\n}");
 

@@ -78,7 +78,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Creates a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -224,7 +224,7 @@ namespace GoogleSheets
       {
         // Builds the text that describes this command's inputs and outputs. The lines are added in
         // order, and the opening info tag must be closed at the end.
-        DescriptionBuilder j = new DescriptionBuilder();
+        TextBuilder j = new TextBuilder();
         
         j.bH("<mirorel:info desc='Search public activities.'>");
         j.bH(GoogleServiceBase.NamespaceDeclarationXml);
@@ -466,7 +466,7 @@ namespace GoogleSheets
       /// </summary>
       public string GetCommentListDescription()
       {
-        DescriptionBuilder j = new DescriptionBuilder();
+        TextBuilder j = new TextBuilder();
 
         j.bH("<mirorel:info desc='List all of the comments for an activity.'>");
         j.bH(GoogleServiceBase.NamespaceDeclarationXml);
@@ -636,7 +636,7 @@ namespace GoogleSheets
       public string GetPersonDescription()
       {
         // Describes the person command. Only "userid" is a required input.
-        DescriptionBuilder j = new DescriptionBuilder();
+        TextBuilder j = new TextBuilder();
         
         j.bH("<mirorel:info desc='Get a person&apos;s profile.'>");
         j.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -424,7 +424,7 @@ namespace GoogleSheets
 
 		private ICsvSink sink = null;
 
-		private DescriptionBuilder buffer = new DescriptionBuilder();
+		private TextBuilder buffer = new TextBuilder();
 
 		private int contentLength = 0;
 	}

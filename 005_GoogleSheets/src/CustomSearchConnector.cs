@@ -307,7 +307,7 @@ namespace GoogleSheets
 		//Describe this operation.
 		public string GetDescription()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info                     desc='Executes a request against Googlesearch.'>");
 			builder.bH("<input name='*'               desc='Inputs may vary depending on the request being executed.' />");
 			builder.bH("<output name='*'              desc='Outputs may vary depending on the request being executed.' />");

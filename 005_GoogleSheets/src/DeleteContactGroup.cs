@@ -16,7 +16,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Deletes a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

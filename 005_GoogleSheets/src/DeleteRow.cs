@@ -49,7 +49,7 @@ context.aG("Row deleted.", null);
 	}
 	
 	public string GetManifest() {
-DescriptionBuilder builder = new DescriptionBuilder();
+TextBuilder builder = new TextBuilder();
 builder.bH("<mirorel:info desc='Delete a row from a Google worksheet. Note that this only works with worksheets containing column headers.'>");
 builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
 builder.bH(GoogleServiceBase.AuthTokenInputXml);

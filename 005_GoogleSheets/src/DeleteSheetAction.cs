@@ -32,7 +32,7 @@ namespace GoogleSheets {
 
 
              //ok - build the request 
-            DescriptionBuilder sb = new DescriptionBuilder();
+            TextBuilder sb = new TextBuilder();
             sb.bH("{\"requests\": [{\"deleteSheet\": {");
             // Passed unquoted so the id goes into the JSON as a number.
             sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));

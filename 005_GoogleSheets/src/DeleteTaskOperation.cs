@@ -67,7 +67,7 @@ namespace GoogleSheets
         
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
 
             builder.bH("<mirorel:info desc='Delete a task in a Google account.'>");
             

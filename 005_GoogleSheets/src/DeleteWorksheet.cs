@@ -5,7 +5,7 @@ internal class DeleteWorksheet: GoogleSheetsBase, IApiMethod{
 
 public string GetManifest(){
 
-	DescriptionBuilder builder  = new DescriptionBuilder();
+	TextBuilder builder  = new TextBuilder();
 builder.bH("<mirorel:info desc='Delete an existing worksheet in a Google spreadsheet.'>");
 builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 builder.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -162,7 +162,7 @@ namespace GoogleSheets{
 		}
 
 		public string GetInfo(){
-			DescriptionBuilder info = new DescriptionBuilder();
+			TextBuilder info = new TextBuilder();
 			info.AppendLine("<mirorel:info desc='Search all the entries of a particular feed for a specific string.'>");
 			info.AppendLine(NamespaceDeclarationXml);
 			info.AppendLine(AuthTokenInputXml);

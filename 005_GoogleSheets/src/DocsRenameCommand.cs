@@ -7,7 +7,7 @@ namespace GoogleSheets{
 	/// </summary>
 	class DocsRenameCommand:DocsServiceBase,IApiMethod{
 		public string GetInfo(){
-			DescriptionBuilder info = new DescriptionBuilder();
+			TextBuilder info = new TextBuilder();
 			info.AppendLine("<mirorel:info desc='Search all the entries of a particular feed for a specific string.'>");
 			info.AppendLine(NamespaceDeclarationXml);
 			info.AppendLine(AuthTokenInputXml);

@@ -152,7 +152,7 @@ namespace GoogleSheets{
 		}
 
 		public string GetInfo(){
-			DescriptionBuilder info = new DescriptionBuilder();
+			TextBuilder info = new TextBuilder();
 			info.AppendLine("<mirorel:info desc='Uploads a document to Google Docs.'>");
 			info.AppendLine(NamespaceDeclarationXml);
 			info.AppendLine(AuthTokenInputXml);

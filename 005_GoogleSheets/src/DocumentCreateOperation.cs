@@ -110,7 +110,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Create a document to Google Docs.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -85,7 +85,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Deletes the specified document from Google Docs.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -162,7 +162,7 @@ namespace GoogleSheets {
           Connection.AT("StatusLine")
           );
 
-        DescriptionBuilder t = new DescriptionBuilder();
+        TextBuilder t = new TextBuilder();
         t.bH("[Request]\r\n[HTTP Headers]\r\n");
         t.bH(Connection.AT("SentHeaders"));
         t.bH(Connection.AT("TransferredRequest"));
@@ -181,8 +181,8 @@ namespace GoogleSheets {
      * Build Data Common Helper Objects
      *********************************************************************************/
     protected internal void WriteFileMetadata(int x) {
-      DescriptionBuilder child_ids   = new DescriptionBuilder(),
-                         child_links = new DescriptionBuilder();
+      TextBuilder child_ids   = new TextBuilder(),
+                         child_links = new TextBuilder();
 
       // Set values
       string id = Connection.Rw(x);
@@ -246,7 +246,7 @@ namespace GoogleSheets {
 
       int u = Connection.Ah(x);
       String cap = ToBinary(u);
-      DescriptionBuilder capList = new DescriptionBuilder();
+      TextBuilder capList = new TextBuilder();
       for(int i = cap.Length - 1; i >= 0; i--) {
         if(cap[i] == '1') {
           capList.bH(ulabels[cap.Length - i - 1]);
@@ -263,7 +263,7 @@ namespace GoogleSheets {
 
     /* Helper function to turn decimals into binary string format. */
     private string ToBinary(int u) {
-      DescriptionBuilder sb = new DescriptionBuilder();
+      TextBuilder sb = new TextBuilder();
       int[] buf = new int[40];
       int i = 0;
       while(u > 0) {
@@ -443,7 +443,7 @@ namespace GoogleSheets {
      * Method Definition
      ***************************************************/
     public String GetInputSchema() {
-      var mf = new DescriptionBuilder();
+      var mf = new TextBuilder();
       mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
       mf.bH(SettingsSchema);
       mf.bH("<input  name=Name         desc='The name of the folder to be created. required='true' />");
@@ -503,7 +503,7 @@ namespace GoogleSheets {
      * Method Definition
      ***************************************************/
     public String GetInputSchema() {
-      var mf = new DescriptionBuilder();
+      var mf = new TextBuilder();
       mf.bH("<mirorel:info desc='Creates a folder on a user&apos;s Google Drive.' >");
       mf.bH(SettingsSchema);
       mf.bH("<input  name=Title         desc='The name of the spreadsheet to be created. required='true' />");
@@ -567,7 +567,7 @@ namespace GoogleSheets {
      * Method Definition
      ***************************************************/
     public String GetInputSchema() {
-      var mf = new DescriptionBuilder();
+      var mf = new TextBuilder();
       mf.bH("<mirorel:info desc='Permanently deletes a permission applied to a resource on the user&apos;s Google Drive.' >");
       mf.bH(SettingsSchema);
       mf.bH("<input  name=PermissionId  desc='The Id of the permission to be deleted. required='true' />");
@@ -604,7 +604,7 @@ namespace GoogleSheets {
      * Method Definition
      ***************************************************/
     public String GetInputSchema() {
-      var mf = new DescriptionBuilder();
+      var mf = new TextBuilder();
       mf.bH("<mirorel:info desc='Permanently deletes a file or folder from the user&apos;s Google Drive. The resource is not moved to trash, and is perminately deleted.' >");
       mf.bH(SettingsSchema);
       mf.bH("<input  name=Id            desc='The Id of the resource to be deleted. required='true' />");
@@ -637,7 +637,7 @@ namespace GoogleSheets {
      * Method Definition
      ***************************************************/
     public String GetInputSchema() {
-      var mf = new DescriptionBuilder();
+      var mf = new TextBuilder();
       mf.bH("<mirorel:info desc='Permanently deletes a Team Drive.' >");
       mf.bH(SettingsSchema);
       mf.bH("<input  name=Id       desc='The Id of the Team Drive to be deleted. required='true' />");

@@ -53,7 +53,7 @@ namespace GoogleSheets
 
 		public string GetInfo()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Delete an existing entry.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(FeedEntryOperationBase.ServiceInput);

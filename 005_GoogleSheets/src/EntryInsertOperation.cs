@@ -48,7 +48,7 @@ namespace GoogleSheets
 		/// </summary>
 		public string BuildEntryXml(IRequestContext context)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			string title = context.HY("title");
 			string subtitle = context.HY("subtitle");
 			string content = context.HY("content");
@@ -91,7 +91,7 @@ namespace GoogleSheets
 
 		public string GetInfo()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Insert a new entry.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(FeedEntryOperationBase.ServiceInput);

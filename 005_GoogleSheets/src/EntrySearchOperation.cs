@@ -35,7 +35,7 @@ namespace GoogleSheets
 
 		public string GetInfo()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Search all the entries of a particular feed for a specific String.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(FeedEntryOperationBase.ServiceInput);

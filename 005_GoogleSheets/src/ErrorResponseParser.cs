@@ -51,7 +51,7 @@ namespace GoogleSheets
       if (null != errorMessages)
       {
         string code = ErrorResponseParser.DefaultErrorCode;
-        DescriptionBuilder builder = new DescriptionBuilder();
+        TextBuilder builder = new TextBuilder();
         if(null != errorCodes){
 			code = errorCodes.K(0);
 			int count = (errorMessages.m() > errorCodes.m()) ? errorMessages.m() : errorCodes.m();
@@ -73,7 +73,7 @@ namespace GoogleSheets
 
     /// <summary> * This method checks if a throttling pattern is as per previous filtering.
     /// </summary>
-    public void MarkMatched(DescriptionBuilder path)
+    public void MarkMatched(TextBuilder path)
     {
       if (!(this.matching || (null != commonPath && !path.ToString().Equals(commonPath))))
       {
@@ -83,7 +83,7 @@ namespace GoogleSheets
 
     /// <summary> * This method retrieves the settings according to the ThrottlingPattern.
     /// </summary>
-    public void ProcessResponse(DescriptionBuilder path, string value)
+    public void ProcessResponse(TextBuilder path, string value)
     {
 	  if(this.matching){
 		string currentPath = path.ToString();

@@ -97,7 +97,7 @@ namespace GoogleSheets
                 {
                     // Only the first key builds the extra condition when none matched.
                     FilteredDataAccess.KeyInfo key = keys.ItemAt(0);
-                    DescriptionBuilder builder = new DescriptionBuilder();
+                    TextBuilder builder = new TextBuilder();
                     // An empty related-table name gives a template with no WHERE clause, only the
                     // {4} suffix.
                     if (ErrorContext.fY(key.R))

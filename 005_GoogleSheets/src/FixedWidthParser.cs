@@ -130,7 +130,7 @@ namespace GoogleSheets
 
 		private int column;
 
-		private DescriptionBuilder buffer;
+		private TextBuilder buffer;
 
 		private bool rowEnded;
 	}

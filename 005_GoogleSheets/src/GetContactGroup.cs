@@ -37,7 +37,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Gets a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -56,7 +56,7 @@ namespace GoogleSheets
         }
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             
             builder.bH("<mirorel:info desc='Get a list of Google Talk contacts.'>");
 

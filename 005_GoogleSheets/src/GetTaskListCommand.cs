@@ -71,7 +71,7 @@ namespace GoogleSheets
 
       public String Describe()
       {
-         DescriptionBuilder builder = new DescriptionBuilder();
+         TextBuilder builder = new TextBuilder();
 
          builder.bH("<mirorel:info desc='Get a task list in a Google account.'>");
          builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -90,7 +90,7 @@ namespace GoogleSheets
         
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
 
             builder.bH("<mirorel:info desc='Get a task in a Google account.'>");
             

@@ -140,7 +140,7 @@ namespace GoogleSheets
 		}
 		public string GetDescription()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Search all public profiles.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.AuthTokenInputXml);

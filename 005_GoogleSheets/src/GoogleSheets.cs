@@ -185,7 +185,7 @@ namespace GoogleSheets
 		/// </returns>
         public string BuildDescription()
         {
-            DescriptionBuilder info = new DescriptionBuilder();
+            TextBuilder info = new TextBuilder();
            
             info.bH("<mirorel:info desc='Update an existing entry.'>"); 
 			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
@@ -260,7 +260,7 @@ namespace GoogleSheets
         {
             HttpClientSettings response;
             HttpRequest request;
-            DescriptionBuilder serviceUrl;
+            TextBuilder serviceUrl;
             string tmpResult;
             RssDataQuery utils;
             string duration;
@@ -292,7 +292,7 @@ namespace GoogleSheets
 
 			this.agt = currentOperationState;
 
-            serviceUrl = new DescriptionBuilder();
+            serviceUrl = new TextBuilder();
             // The request always asks for the XML response, since the results are read below by
             // XPath over DirectionsResponse.
             serviceUrl.bH("http://maps.googleapis.com/maps/api/directions/xml?sensor=false");
@@ -459,7 +459,7 @@ namespace GoogleSheets
         #region Methods 
         public string BuildDescription()
         {
-            DescriptionBuilder info = new DescriptionBuilder();
+            TextBuilder info = new TextBuilder();
 
             info.bH("<mirorel:info desc='Calculates directions between locations.'>");
 			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
@@ -561,7 +561,7 @@ namespace GoogleSheets
         {
             HttpRequest request;
             HttpClientSettings response;
-            DescriptionBuilder serviceUrl;
+            TextBuilder serviceUrl;
             string tmpResult;
             RssDataQuery utils;
             string origin_address;
@@ -584,7 +584,7 @@ namespace GoogleSheets
             response = new HttpClientSettings(currentOperationState.lG());
             request = new HttpRequest(response);
 
-            serviceUrl = new DescriptionBuilder();
+            serviceUrl = new TextBuilder();
             // As with directions, the XML form is requested because the result is read by XPath.
             serviceUrl.bH("http://maps.googleapis.com/maps/api/distancematrix/xml?sensor=false");
 			
@@ -677,7 +677,7 @@ namespace GoogleSheets
 		/// </returns>
         public string BuildDescription()
         {
-            DescriptionBuilder info = new DescriptionBuilder();
+            TextBuilder info = new TextBuilder();
 
             info.bH("<mirorel:info desc='Calculates distance between locations.'>");
 			info.bH(GoogleServiceBase.NamespaceDeclarationXml);
@@ -828,7 +828,7 @@ namespace GoogleSheets
         /// </summary>
         protected internal string BuildEntryXml(string kind, string title)
         {
-            DescriptionBuilder entry = new DescriptionBuilder();
+            TextBuilder entry = new TextBuilder();
             entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' >");
             // kind is inserted as is, so it must already be a valid attribute value, such as the
@@ -846,7 +846,7 @@ namespace GoogleSheets
         /// </summary>
         protected internal string BuildEntryWithEtagXml(string etag, string title)
         {
-            DescriptionBuilder entry = new DescriptionBuilder();
+            TextBuilder entry = new TextBuilder();
             entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             // The etag is placed into the gd:etag attribute without escaping.
             entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' xmlns:gd='" + GdNamespace + "' gd:etag='" + etag + "'>");
@@ -860,7 +860,7 @@ namespace GoogleSheets
         /// </summary>
         protected internal string BuildAclEntryXml(string role, string scopeValue, string scopeType)
         {
-            DescriptionBuilder entry = new DescriptionBuilder();
+            TextBuilder entry = new TextBuilder();
             entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:gAcl='" + GAclNamespace + "' >");
             entry.bH("<category scheme='" + KindSchemeUri + "' term='" + AccessRuleSchemeUri + "'></category>");

@@ -123,7 +123,7 @@ return editLink;
 /// </summary>
 public string BuildRowEntryXml(JsonObjectMap values){
 
-DescriptionBuilder builder = new DescriptionBuilder();
+TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>");
 JsonEnumerator keys = values.F();
@@ -142,7 +142,7 @@ return xml;
 
 public string BuildCellEntryXml(string cellUrl,string column,string row, string inputValue){
 
-DescriptionBuilder builder = new DescriptionBuilder();
+TextBuilder builder = new TextBuilder();
 
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gs='"+SpreadsheetsNamespace+"'>\n");
@@ -164,7 +164,7 @@ return xml;
 
 public string BuildBatchFeedXml(string feedUrl,ObjectList cells){
 
-DescriptionBuilder builder = new DescriptionBuilder();
+TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<feed xmlns='"+AtomNamespace + "' xmlns:batch='"+BatchNamespace + "' xmlns:gs='"+SpreadsheetsNamespace + "'>");
 builder.bH("<id>");
@@ -207,7 +207,7 @@ return xml;
 
 public string BuildWorksheetXml(string title,string rowCount,string columnCount){
 
-DescriptionBuilder builder = new DescriptionBuilder();
+TextBuilder builder = new TextBuilder();
 builder.bH("<entry xmlns=\"http://www.w3.org/2005/Atom\" xmlns:gs=\"http://schemas.google.com/spreadsheets/2006\">");
 // The title element is left out when the title is blank.
 if( ! ErrorContext.fY(title))

@@ -143,7 +143,7 @@ namespace GoogleSheets
         
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
 
             builder.bH("<mirorel:info desc='Insert a task in a Google account.'>");
             

@@ -62,7 +62,7 @@ namespace GoogleSheets
     /// </returns>
     public override string ToString()
     {
-      DescriptionBuilder builder = new DescriptionBuilder();
+      TextBuilder builder = new TextBuilder();
       this.current.K("",builder,suppressSingleValues);
       string result = "";
       if (trimEmpty && 2 == builder.K())

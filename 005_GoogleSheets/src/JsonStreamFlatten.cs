@@ -16,9 +16,9 @@ namespace GoogleSheets
         /// @exclude @hide @nodoc
         protected internal JsonScopeStack pathTracker = new JsonScopeStack();
         /// @exclude @hide @nodoc
-        protected internal DescriptionBuilder nameBuffer = new DescriptionBuilder();
+        protected internal TextBuilder nameBuffer = new TextBuilder();
         /// @exclude @hide @nodoc
-        protected internal DescriptionBuilder valueBuffer = new DescriptionBuilder();
+        protected internal TextBuilder valueBuffer = new TextBuilder();
         /// @exclude @hide @nodoc
         private int[] valueOffsets = new int[64];
         /// @exclude @hide @nodoc

@@ -14,7 +14,7 @@ namespace GoogleSheets
         /// @exclude @hide @nodoc
         protected internal bool EndsWithArray = false;
         /// @exclude @hide @nodoc
-        protected internal DescriptionBuilder PathBuffer = new DescriptionBuilder();
+        protected internal TextBuilder PathBuffer = new TextBuilder();
         /// @exclude @hide @nodoc
         private int[] segmentOffsets = new int[64];
         /// @exclude @hide @nodoc

@@ -100,7 +100,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Lists Google contact groups.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

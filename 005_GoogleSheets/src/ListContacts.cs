@@ -123,7 +123,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Lists Google contacts.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

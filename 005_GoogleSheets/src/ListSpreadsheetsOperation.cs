@@ -58,7 +58,7 @@ namespace GoogleSheets {
 
     public string Describe()
     {
-      DescriptionBuilder xmlOutput = new DescriptionBuilder();
+      TextBuilder xmlOutput = new TextBuilder();
       xmlOutput.bH("<mirorel:info desc='List the spreadsheets in a Google Spreadsheets account.'>");
       xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
       xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -83,7 +83,7 @@ namespace GoogleSheets
 
       public String Describe()
       {
-         DescriptionBuilder builder = new DescriptionBuilder();
+         TextBuilder builder = new TextBuilder();
 
          builder.bH("<mirorel:info desc='List all task lists in a Google account.'>");
          builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

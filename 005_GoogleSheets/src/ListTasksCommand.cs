@@ -135,7 +135,7 @@ namespace GoogleSheets
       /// </summary>
       public String Describe()
       {
-         DescriptionBuilder builder = new DescriptionBuilder();
+         TextBuilder builder = new TextBuilder();
 
          builder.bH("<mirorel:info desc='List all tasks in a Google account.'>");
          builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

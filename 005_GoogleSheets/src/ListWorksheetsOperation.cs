@@ -91,7 +91,7 @@ namespace GoogleSheets {
 
     public string Describe()
     {
-      DescriptionBuilder xmlOutput = new DescriptionBuilder();
+      TextBuilder xmlOutput = new TextBuilder();
       xmlOutput.bH("<mirorel:info desc='List the worksheets in a Google spreadsheet.'>");
       xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
       xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);

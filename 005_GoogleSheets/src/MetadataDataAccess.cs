@@ -285,7 +285,7 @@ namespace GoogleSheets
                 column = GetColumnValueRemoveObjectQualifier(select, "ColumnName", parameters, true);
 
                 // ckWord is shared by every unwrap call in this method.
-                DescriptionBuilder ckWord = new DescriptionBuilder();
+                TextBuilder ckWord = new TextBuilder();
                 // The same rule applies to schema, table and column. If OneLevelUnwrap returns
                 // true, the context passed to the connection is null and the raw value is applied
                 // later with ApplyFilter(5, ...). If it returns false, the unwrapped text left in
@@ -2058,7 +2058,7 @@ namespace GoogleSheets
             results.Add(GetSysSQLInfoDataRow("COUNT", this.BoolConfig("count") ? "YES" : "NO"));
             results.Add(GetSysSQLInfoDataRow("IDENTIFIER_QUOTE_OPEN_CHAR", connection.GetConfigAsString(DbOptions.IdentifierOpenQuote, "[")));
             results.Add(GetSysSQLInfoDataRow("IDENTIFIER_QUOTE_CLOSE_CHAR", connection.GetConfigAsString(DbOptions.IdentifierCloseQuote, "]")));
-            DescriptionBuilder sb = new DescriptionBuilder();
+            TextBuilder sb = new TextBuilder();
             // Operators are joined with ", ", for example "=, <>". With no operators the value is
             // "".
             if (GetSupportedOperatorsFromPoem() != null)
@@ -2171,7 +2171,7 @@ namespace GoogleSheets
                         }
                         else if (val is String[])
                         {
-                            DescriptionBuilder str = new DescriptionBuilder();
+                            TextBuilder str = new TextBuilder();
                             String[] vals = (String[])val;
                             // Array values are joined with commas and no spaces, for example
                             // {"a","b"} gives "a,b".
@@ -2223,7 +2223,7 @@ namespace GoogleSheets
             // , concat" gives "LEFT,CONCAT". An empty setting gives the default list.
             if (!ErrorContext.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
+                TextBuilder sb = new TextBuilder();
                 foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();
@@ -2248,7 +2248,7 @@ namespace GoogleSheets
             // The same normalising as EnumStringFunctions, with a numeric default list.
             if (!ErrorContext.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
+                TextBuilder sb = new TextBuilder();
                 foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();
@@ -2273,7 +2273,7 @@ namespace GoogleSheets
             // The same normalising, with a date and time default list.
             if (!ErrorContext.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
+                TextBuilder sb = new TextBuilder();
                 foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();

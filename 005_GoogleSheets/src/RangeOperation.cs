@@ -313,7 +313,7 @@ namespace GoogleSheets {
 
     public string Describe()
     {
-      DescriptionBuilder xmlOutput = new DescriptionBuilder();
+      TextBuilder xmlOutput = new TextBuilder();
       xmlOutput.bH("<mirorel:info desc='Get a specified range of cells from a Google worksheet.'>");
       xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
       xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);

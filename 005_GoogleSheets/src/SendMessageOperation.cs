@@ -68,7 +68,7 @@ namespace GoogleSheets
         }
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             
             builder.bH("<mirorel:info desc='Send an instant message using Google Talk.'>");
 

@@ -230,7 +230,7 @@ namespace GoogleSheets
                     jsonReader.J("/json/table/cols/");
 
                     // A string used to store the order of columns
-                    DescriptionBuilder columnIds = new DescriptionBuilder();
+                    TextBuilder columnIds = new TextBuilder();
                     int columnCount = jsonReader.k();
                     string[] labels = new string[columnCount];
                     for (int j = 0; j < columnCount; j++)
@@ -247,7 +247,7 @@ namespace GoogleSheets
                     for (int i = 0; i < rowTotal; i++)
                     {
                         // A string used to store the column=value of the row
-                        DescriptionBuilder content = new DescriptionBuilder();
+                        TextBuilder content = new TextBuilder();
                         for (int j = 0; j < labels.Length; j++)
                         {
                             // Get the data of a column
@@ -303,7 +303,7 @@ namespace GoogleSheets
         /// </summary>
         private string QuoteJsonKeys(string text)
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             string[] parts = ErrorContext.KY(text.Replace("'", "\"").Replace("[,", "[\"\","), ",");
             AppendQuotedKey(builder, parts[0]);
             for (int i = 1; i < parts.Length; i++)
@@ -314,7 +314,7 @@ namespace GoogleSheets
             return builder.ToString();
         }
 
-        private void AppendQuotedKey(DescriptionBuilder builder, string part)
+        private void AppendQuotedKey(TextBuilder builder, string part)
         {
             if (ErrorContext.fY(part))
             {
@@ -394,7 +394,7 @@ namespace GoogleSheets
 
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             builder.bH("<mirorel:info desc='Query rows in a Google worksheet.'>");
             builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
             builder.bH(GoogleSheetsBase.GsxNamespaceDeclaration);

@@ -43,8 +43,8 @@ namespace GoogleSheets {
         /// Returns nothing for an empty value, so optional fields drop out of the JSON; every pair
         /// ends with a trailing comma.
         /// </summary>
-        public static DescriptionBuilder BuildJsonPair(string name, string value, bool quote) {
-            DescriptionBuilder sb = new DescriptionBuilder();
+        public static TextBuilder BuildJsonPair(string name, string value, bool quote) {
+            TextBuilder sb = new TextBuilder();
             if (!ErrorContext.fY(value)) {
                 sb.bH(ErrorContext.Yz(name, true));
                 sb.bH(":");

@@ -447,7 +447,7 @@ namespace GoogleSheets
     /// </summary>
     public virtual string BuildWhereClause(ExpressionList<FilterEntry> entries)
     {
-      DescriptionBuilder builder = new DescriptionBuilder();
+      TextBuilder builder = new TextBuilder();
 
       int count = entries.GetCount();
 

@@ -560,7 +560,7 @@ namespace GoogleSheets
 			{
 				request.YT("customurlparams", connection.GetConnectionProperty("customurlparams"));
 			}
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			// All secret property names are sent as one comma-separated list. If there are none,
 			// the list is empty.
 			string[] array2 = ProviderSettings.GetSecretPropertyNames();
@@ -816,7 +816,7 @@ namespace GoogleSheets
 		/// </summary>
 		public static void LogPageResult(ConnectionHandle connection, string nextPage, long resultCount, long startTime)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH(StringFormatter.A("Page successful: {0} results ({1} ms).", new object[]
 			{
 				resultCount,
@@ -834,7 +834,7 @@ namespace GoogleSheets
 		}
 		public static void LogQueryExecution(ConnectionHandle connection, SqlParser parser, int mode, long resultCount, long startTime)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH(StringFormatter.A("Executed query: [{0}].", new object[]
 			{
 				parser.GetOriginal()
@@ -923,7 +923,7 @@ namespace GoogleSheets
 		}
 		public static string GetFormulaColumnName(SqlFormulaColumn column)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			SqlApiHelpers.AppendFormulaParts(column, builder);
 			string text = builder.ToString();
 			// Generated names longer than 15 characters are replaced by "rsbexpr" followed by the
@@ -940,7 +940,7 @@ namespace GoogleSheets
 		/// Nested formulas are flattened depth-first, with every part joined by "_". Wildcard
 		/// arguments add nothing.
 		/// </summary>
-		private static void AppendFormulaParts(SqlFormulaColumn column, DescriptionBuilder builder)
+		private static void AppendFormulaParts(SqlFormulaColumn column, TextBuilder builder)
 		{
 			bool flag = builder.K() > 0;
 			if (flag)
@@ -1734,13 +1734,13 @@ namespace GoogleSheets
 		public static string BuildApiScript(TableInfo table, ColumnInfo[] columns, Item settings, string getOperation, string postOperation, string mergeOperation, string deleteOperation, string getDeletedOperation, bool escapeNames)
 		{
 			string text = escapeNames ? ErrorContext.fH(table.GetTableName()) : ErrorContext.af(table.GetTableName(), false, true);
-			DescriptionBuilder attributes = new DescriptionBuilder();
+			TextBuilder attributes = new TextBuilder();
 			// The table's other: attributes are rendered here into the info element. The same
 			// builder is later cleared and refilled per column by AppendOtherAttributes, so it
 			// must be turned into a string before the column loop starts.
 			SqlApiHelpers.AppendTableOtherAttributes(table, attributes);
-			DescriptionBuilder script = new DescriptionBuilder(columns.Length * 200);
-			DescriptionBuilder pseudoColumns = new DescriptionBuilder();
+			TextBuilder script = new TextBuilder(columns.Length * 200);
+			TextBuilder pseudoColumns = new TextBuilder();
 			// The script header goes into a builder sized at about 200 characters per column,
 			// because each column becomes one element line. The size is only a starting capacity,
 			// so a longer script still builds.
@@ -1819,7 +1819,7 @@ namespace GoogleSheets
 			string result = script.ToString();
 			return result;
 		}
-		private static string BuildColumnElement(ColumnInfo column, string tableType, DescriptionBuilder attributes, bool escapeNames, bool isPseudoColumn)
+		private static string BuildColumnElement(ColumnInfo column, string tableType, TextBuilder attributes, bool escapeNames, bool isPseudoColumn)
 		{
 			string text = ColumnFactory.A(column.GetDataType());
 			string keyAttribute = column.GetIsKey() ? " key=\"true\"" : "";
@@ -1891,7 +1891,7 @@ namespace GoogleSheets
 			result = text;
 			return result;
 		}
-		private static void AppendOtherAttributes(ColumnInfo column, DescriptionBuilder builder)
+		private static void AppendOtherAttributes(ColumnInfo column, TextBuilder builder)
 		{
 			builder.t(0);
 			string[] array = column.ListExtraInfoNames();
@@ -1907,7 +1907,7 @@ namespace GoogleSheets
 				}
 			}
 		}
-		private static void AppendTableOtherAttributes(TableInfo table, DescriptionBuilder builder)
+		private static void AppendTableOtherAttributes(TableInfo table, TextBuilder builder)
 		{
 			builder.t(0);
 			string[] array = table.ListExtraInfoNames();

@@ -117,7 +117,7 @@ namespace GoogleSheets
         {
 			LogWriter writer = LogWriter.E(logFile);
 			if(null != writer && null != certChain){
-				DescriptionBuilder builder = new DescriptionBuilder();
+				TextBuilder builder = new TextBuilder();
 				if(serverSide){
 					builder.bH("Server Certs:\r\n");
 				} else {

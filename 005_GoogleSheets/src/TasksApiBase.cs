@@ -44,7 +44,7 @@ namespace GoogleSheets
 		protected internal void ThrowApiError(System.Exception exception)
         {
             string message;
-            DescriptionBuilder details;
+            TextBuilder details;
             int index;
             string name;
             string value;
@@ -60,7 +60,7 @@ namespace GoogleSheets
                 this.JsonReader.F("CacheContent=true");
                 this.JsonReader.m(message);
                 this.JsonReader.J("/json/error");
-                details = new DescriptionBuilder();
+                details = new TextBuilder();
                 for (index = 0; index < this.JsonReader.k(); index++) {
                   name = this.JsonReader.g(index);
                   value = this.JsonReader.h(index);
@@ -86,7 +86,7 @@ namespace GoogleSheets
 		/// </summary>
 		protected internal string SerializeJson(JsonObjectMap map)
         {
-            DescriptionBuilder builder;
+            TextBuilder builder;
             JsonEnumerator keys;
             string key;
             object item;
@@ -97,7 +97,7 @@ namespace GoogleSheets
             object element;
             string result;
 
-            builder = new DescriptionBuilder();
+            builder = new TextBuilder();
             builder.bH("{");
             if (map != null && map.A() > 0) {
               keys = map.F();

@@ -57,7 +57,7 @@ internal sealed class Tokenizer
 
     tokenType = -1;
 
-    DescriptionBuilder sb = new DescriptionBuilder();
+    TextBuilder sb = new TextBuilder();
 
     int iExpParen = 0;
 
@@ -262,7 +262,7 @@ internal sealed class Tokenizer
   /// <summary>
   /// When the next character matches, it is consumed; the caller then advances past it.
   /// </summary>
-  private bool AppendIfNext(DescriptionBuilder sb, char next) {
+  private bool AppendIfNext(TextBuilder sb, char next) {
 
     if (position + 1 < expression.Length && expression[position+1] == next) {
       sb.bH(next);

@@ -94,7 +94,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Updates a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

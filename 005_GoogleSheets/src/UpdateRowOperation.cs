@@ -254,7 +254,7 @@ namespace GoogleSheets
         }        
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
 
             builder.bH("<mirorel:info desc='Update an exisitng row in a Google worksheet. Note that this only works with worksheets containing column headers.'>");
             

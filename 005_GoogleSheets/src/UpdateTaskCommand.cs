@@ -103,7 +103,7 @@ namespace GoogleSheets
 
       public String Describe()
       {
-         DescriptionBuilder builder = new DescriptionBuilder();
+         TextBuilder builder = new TextBuilder();
 
          builder.bH("<mirorel:info desc='Update a task in a Google account.'>");
          builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -28,7 +28,7 @@ namespace GoogleSheets
 				settings.Fn(referer);
 			}
 			//Build the query string for the web service to search.
-			DescriptionBuilder url = new DescriptionBuilder();
+			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
 			url.bH("v=1.0&q=" + ErrorContext.fV(context.HY("search")));
 			// The results size is lowercased and appended without URL encoding.
@@ -148,7 +148,7 @@ namespace GoogleSheets
 
 		private string DecodeUnicodeEscapes(string text)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			//Change all '\' chars to '%'.
 			text = text.Replace('\\', '%');
 			//Go through the characters, decoding all %u sequences.
@@ -215,7 +215,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Search using the Google web search.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);

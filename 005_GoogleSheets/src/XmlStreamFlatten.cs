@@ -386,7 +386,7 @@ namespace GoogleSheets
 			{
 				string key = (string)keys.HQ();
 				StringList2<string> values = this.hashSets.m(key);
-				DescriptionBuilder builder = new DescriptionBuilder();
+				TextBuilder builder = new TextBuilder();
 				foreach (string value in values)
 				{
 					builder.bH(value);
@@ -461,7 +461,7 @@ namespace GoogleSheets
 					if (!this.openList.y().Equals(childPath) && this.hashSets.ContainsKey(this.openList.y()))
 					{ // finalize
 						StringList2<string> values = this.hashSets.m(this.openList.y());
-						DescriptionBuilder builder = new DescriptionBuilder();
+						TextBuilder builder = new TextBuilder();
 						foreach (string value in values)
 						{
 							builder.bH(value);
@@ -676,7 +676,7 @@ namespace GoogleSheets
 		protected internal PathNode currentTree;
 		private bool separateLines;
 		protected internal int batchCount;
-		protected internal DescriptionBuilder textBuffer;
+		protected internal TextBuilder textBuffer;
 
 		private KeyIndexMap<string, string> flattenedValues;
 
@@ -688,7 +688,7 @@ namespace GoogleSheets
 			this.batchLimit = 100;
 			this.maxDepth = 1;
 			this.pathSet = new PathStack();
-			this.textBuffer = new DescriptionBuilder();
+			this.textBuffer = new TextBuilder();
 			this.indexBuffer = new int[64];
 			this.lastIndex = -1;
 			this.separateLines = true;
@@ -845,7 +845,7 @@ namespace GoogleSheets
 
 			KeyIndexMap<string, int> indexes = node.K();
 			KeyIndexMap<string, int> counts = new KeyIndexMap<string, int>();
-			KeyIndexMap<string, DescriptionBuilder> buffers = new KeyIndexMap<string, DescriptionBuilder>();
+			KeyIndexMap<string, TextBuilder> buffers = new KeyIndexMap<string, TextBuilder>();
 
 			this.WriteAttributes(node.C(), node.R());
 
@@ -886,13 +886,13 @@ namespace GoogleSheets
 		}
 
 		/// <summary>since our cache was partitioned into siblings and objects. </summary>
-		private void FlattenChild(IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, DescriptionBuilder> buffers, int depth)
+		private void FlattenChild(IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, TextBuilder> buffers, int depth)
 		{
 			this.FlattenPath(element.F(), element, indexes, counts, buffers, depth);
 		}
 
 		/// <summary>method to call whenever we are serializing root or child objects </summary>
-		protected internal virtual void FlattenPath(string path, IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, DescriptionBuilder> buffers, int depth)
+		protected internal virtual void FlattenPath(string path, IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, TextBuilder> buffers, int depth)
 		{
 			// Paths missing from indexes get kind -1 and match no branch, so they are never
 			// written.
@@ -936,9 +936,9 @@ namespace GoogleSheets
 				this.flattenedValues.R(path, "");
 				if (!buffers.ContainsKey(path))
 				{
-					buffers.R(path, new DescriptionBuilder());
+					buffers.R(path, new TextBuilder());
 				}
-				DescriptionBuilder buffer = buffers.m(path);
+				TextBuilder buffer = buffers.m(path);
 				// Repeated values are separated by CRLF when separateLines is on, so "a" then "b"
 				// gives "a\r\nb".
 				if (this.separateLines && buffer.K() > 0)

@@ -13,8 +13,8 @@ namespace GoogleSheets.Tests {
 			ErrorResponseParser parser = new ErrorResponseParser(new RequestContext(settings));
 			// The response reader marks the element the error paths share (/json/error) as it
 			// opens, then hands over each value with its path.
-			parser.MarkMatched(new DescriptionBuilder("/json/error"));
-			for (int i = 0; i < pathsAndValues.Length; i += 2) parser.ProcessResponse(new DescriptionBuilder(pathsAndValues[i]), pathsAndValues[i + 1]);
+			parser.MarkMatched(new TextBuilder("/json/error"));
+			for (int i = 0; i < pathsAndValues.Length; i += 2) parser.ProcessResponse(new TextBuilder(pathsAndValues[i]), pathsAndValues[i + 1]);
 			return parser.BuildResult();
 		}
 

@@ -64,7 +64,7 @@ namespace GoogleSheets {
 		/// Writes the node as JSON (its name first when it is a member of an object). With
 		/// suppressSingleValues an array holding one plain value is written as that value.
 		/// </summary>
-		public void K(string prefix, DescriptionBuilder builder, bool suppressSingleValues) {
+		public void K(string prefix, TextBuilder builder, bool suppressSingleValues) {
 			if (!string.IsNullOrEmpty(prefix)) builder.bH(prefix);
 			switch (kind) {
 				case JsonNodeKind.O:
@@ -94,7 +94,7 @@ namespace GoogleSheets {
 			}
 		}
 
-		private void WriteValue(DescriptionBuilder builder) {
+		private void WriteValue(TextBuilder builder) {
 			if (value == null) { builder.bH("null"); return; }
 			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(ErrorContext.Ys(value, false) ? "true" : "false");
 			else if (valueType == CategoryCatalog<CategoryKind>.a) builder.bH(value.Trim());
@@ -160,7 +160,7 @@ namespace GoogleSheets {
 		}
 
 		public override string ToString() {
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			root.K("", builder, false);
 			return builder.ToString();
 		}

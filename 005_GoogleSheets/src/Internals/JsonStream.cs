@@ -28,7 +28,7 @@ namespace GoogleSheets {
 		/// <summary>The open containers.</summary>
 		protected internal JsonContainerStack N = new JsonContainerStack();
 		/// <summary>The path of the current element.</summary>
-		protected internal DescriptionBuilder V = new DescriptionBuilder();
+		protected internal TextBuilder V = new TextBuilder();
 		/// <summary>The path normaliser.</summary>
 		protected internal JsonPathNormalizer O = new JsonPathNormalizer();
 		/// <summary>The text of the current value.</summary>
@@ -421,7 +421,7 @@ namespace GoogleSheets {
 
 	/// <summary>Paths compare without a trailing '/': y gives the path in that form.</summary>
 	internal sealed class JsonPathNormalizer {
-		public string y(DescriptionBuilder e) { return y(e.ToString()); }
+		public string y(TextBuilder e) { return y(e.ToString()); }
 
 		public string y(string e) {
 			if (e == null) return "";

@@ -6,24 +6,24 @@ namespace GoogleSheets {
 	/// The part's string builder: bH appends, K gives the length, m the character at an index, t
 	/// sets the length, YJ inserts at an index.
 	/// </summary>
-	public class DescriptionBuilder {
+	public class TextBuilder {
 		private readonly StringBuilder text;
 
-		public DescriptionBuilder() { text = new StringBuilder(); }
-		public DescriptionBuilder(int capacity) { text = new StringBuilder(capacity); }
-		public DescriptionBuilder(string value) { text = new StringBuilder(value); }
+		public TextBuilder() { text = new StringBuilder(); }
+		public TextBuilder(int capacity) { text = new StringBuilder(capacity); }
+		public TextBuilder(string value) { text = new StringBuilder(value); }
 
-		public DescriptionBuilder bH(object value) { text.Append(value); return this; }
-		public DescriptionBuilder bH(char value) { text.Append(value); return this; }
-		public DescriptionBuilder bH(string value) { text.Append(value); return this; }
-		public DescriptionBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
+		public TextBuilder bH(object value) { text.Append(value); return this; }
+		public TextBuilder bH(char value) { text.Append(value); return this; }
+		public TextBuilder bH(string value) { text.Append(value); return this; }
+		public TextBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
 		public int K() { return text.Length; }
 		public char m(int index) { return text[index]; }
 		public void t(int length) { text.Length = length; }
 		public void F(int length) { text.Length = length; }
 		public int GetLength() { return text.Length; }
-		public DescriptionBuilder Append(string value) { text.Append(value); return this; }
-		public DescriptionBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
+		public TextBuilder Append(string value) { text.Append(value); return this; }
+		public TextBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 

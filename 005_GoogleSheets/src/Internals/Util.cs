@@ -252,7 +252,7 @@ namespace GoogleSheets {
 		/// the listing; else the name with one level of quoting ([name], "name", `name`) removed is
 		/// left in the builder.
 		/// </summary>
-		public static bool OneLevelUnwrap(string value, DescriptionBuilder builder) {
+		public static bool OneLevelUnwrap(string value, TextBuilder builder) {
 			if (value == null) return false;
 			if (value.IndexOf('%') >= 0) return true;
 			if (builder != null) {
@@ -284,7 +284,7 @@ namespace GoogleSheets {
 		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
 		public static string L(string value, int begin) { return value.Substring(begin); }
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
-		public static string q(DescriptionBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
+		public static string q(TextBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
 		public static string[] m(string value, string separator) { return ErrorContext.KY(value, separator); }
 		/// <summary>The parts of a text between the separators.</summary>
 		public static string[] Substring(string value, string separator) { return value.Split(new string[] { separator }, StringSplitOptions.None); }

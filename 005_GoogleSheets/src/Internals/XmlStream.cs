@@ -20,11 +20,11 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class IndexedStreamBase {
 		protected internal Exception Q;
-		protected internal DescriptionBuilder m = new DescriptionBuilder();
-		protected internal DescriptionBuilder r = new DescriptionBuilder();
+		protected internal TextBuilder m = new TextBuilder();
+		protected internal TextBuilder r = new TextBuilder();
 		protected internal string D = "";
 		protected internal ElementIndexStack aqb = new ElementIndexStack();
-		protected internal DescriptionBuilder aqc = new DescriptionBuilder();
+		protected internal TextBuilder aqc = new TextBuilder();
 		protected internal XmlAttributeList X = new XmlAttributeList();
 		protected internal string aqk = "";
 		/// <summary>The rows being built.</summary>
@@ -48,7 +48,7 @@ namespace GoogleSheets {
 		private readonly XmlPushTokenizer tokens = new XmlPushTokenizer();
 		private readonly List<int> pathMarks = new List<int>();
 		private readonly List<int> nameMarks = new List<int>();
-		private readonly List<DescriptionBuilder> texts = new List<DescriptionBuilder>();
+		private readonly List<TextBuilder> texts = new List<TextBuilder>();
 		private readonly List<Dictionary<string, int>> siblings = new List<Dictionary<string, int>>();
 		private readonly List<bool> hasChildren = new List<bool>();
 		private readonly List<string> headers = new List<string>();
@@ -156,7 +156,7 @@ namespace GoogleSheets {
 			m.bH('/').bH(step);
 			r.bH('/').bH(step);
 			if (place > 0) r.bH('[').bH(place).bH(']');
-			texts.Add(aqc = new DescriptionBuilder());
+			texts.Add(aqc = new TextBuilder());
 			string path = m.ToString();
 			if (!j.X() && (l.ContainsKey(path) || (b && pathMarks.Count == 1))) j.u(path);
 			WriteElementAttributes(uri, qName, localName, isEmpty);
@@ -191,7 +191,7 @@ namespace GoogleSheets {
 			siblings.RemoveAt(siblings.Count - 1);
 			hasChildren.RemoveAt(last);
 			aqb.Pop();
-			aqc = texts.Count > 0 ? texts[texts.Count - 1] : new DescriptionBuilder();
+			aqc = texts.Count > 0 ? texts[texts.Count - 1] : new TextBuilder();
 		}
 
 		/// <summary>The value of a leaf element, under its mapped column.</summary>
