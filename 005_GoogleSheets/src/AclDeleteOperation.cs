@@ -18,19 +18,19 @@ namespace GoogleSheets
 			string titleValue;
 			string uri;
 			string acl;
-			if(ErrorContext.s())
+			if(Util.s())
 			{
-				ErrorContext.OU(l, null);
+				Util.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
-			if(ErrorContext.fY(aclid))
+			if(Util.fY(aclid))
 				throw ErrorFactory2.j("DocsACLDeleteException", "The ACL Id must be specified.");
 				
 			// The title is the text after the last slash of the aclid, used only for the status
 			// message.
-			titleValue = ErrorContext.fi(StringHelper.L(aclid, aclid.LastIndexOf("/") + 1));
+			titleValue = Util.fi(StringHelper.L(aclid, aclid.LastIndexOf("/") + 1));
 			
 			// there should be no need to urlencode the aclid
 			uri = aclid;
@@ -46,7 +46,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!ErrorContext.fY(acl))
+				if(!Util.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

@@ -22,15 +22,15 @@ namespace GoogleSheets
 			string nodePath;
 			int length;
 			int i;
-			if(ErrorContext.s())
+			if(Util.s())
 			{
-				ErrorContext.OU(l, null);
+				Util.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
 			id = l.HY("id");
-			if(ErrorContext.fY(id))
+			if(Util.fY(id))
 				throw ErrorFactory2.j("DocsACLListException", "The Id must be specified.");
 			
 			// we need just the resource id for the feed
@@ -45,7 +45,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!ErrorContext.fY(acl))
+				if(!Util.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

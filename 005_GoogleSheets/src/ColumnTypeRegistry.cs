@@ -88,7 +88,7 @@ internal class ColumnTypeRegistry {
 
       inferrer.SetAllowTrailing(allowTrailingPercent);
 
-      if (!ErrorContext.fY(culture))
+      if (!Util.fY(culture))
         inferrer.SetCulture(culture);
 
       if (formats.Length > 0)

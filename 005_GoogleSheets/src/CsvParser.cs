@@ -18,7 +18,7 @@ namespace GoogleSheets
 		/// </summary>
 		public CsvParser(ICsvSink sink, string delimiter, bool trimValues, char lineTerminator)
 		{
-			if (ErrorContext.fY(delimiter))
+			if (Util.fY(delimiter))
 			{
 				delimiter = ",";
 			}

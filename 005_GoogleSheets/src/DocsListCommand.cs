@@ -10,8 +10,8 @@ namespace GoogleSheets{
 		public void Execute(IRequestContext context){
 			// Only the first command run in a context sets up the error context; later runs reuse
 			// it.
-			if (!ErrorContext.IsInitialized()) {
-				ErrorContext.Initialize(context, null);
+			if (!Util.IsInitialized()) {
+				Util.Initialize(context, null);
 			}
 			Config = context;
 			string authToken = GetAuthToken(context, DocumentKindTerm);
@@ -20,20 +20,20 @@ namespace GoogleSheets{
 			string folderName = context.GetInput("foldername");
 			// A folder id wins over a folder name, so the name lookup is skipped whenever an id is
 			// given.
-			if (!ErrorContext.IsNullOrEmpty(folderId)) {
+			if (!Util.IsNullOrEmpty(folderId)) {
 				if (folderId.Contains("/")) {
 					folderId = StringHelper.SubstringFrom(folderId, folderId.LastIndexOf("/") + 1);
 				}
 				url = url + "/" + folderId + "/contents";
-			} else if (!ErrorContext.IsNullOrEmpty(folderName)) {
+			} else if (!Util.IsNullOrEmpty(folderName)) {
 				// The name must first be resolved to an id, which costs an extra request before
 				// listing starts.
 				string foundId = FindEntryId(context, folderName, true);
-				url = url + "/" + ErrorContext.UrlEncode(foundId) + "/contents";
+				url = url + "/" + Util.UrlEncode(foundId) + "/contents";
 			}
 			// An unknown doctype, including the advertised "all", adds no category filter, so
 			// every kind is listed.
-			if (!ErrorContext.IsNullOrEmpty(context.GetInput("doctype"))) {
+			if (!Util.IsNullOrEmpty(context.GetInput("doctype"))) {
 				string docType = context.GetInput("doctype").ToLower();
 				if (docType.Equals("docs")) {
 					url += "/-/document";
@@ -53,7 +53,7 @@ namespace GoogleSheets{
 			url += "?showroot=true";
 			// Values above 100 are capped at 100 per page, but the loop below still stops only
 			// after maxResults items. A larger request can therefore span several pages.
-			int maxResults = ErrorContext.ToInt(context.GetInput("maxresults"));
+			int maxResults = Util.ToInt(context.GetInput("maxresults"));
 			if (maxResults > 100) {
 				url += "&max-results=100";
 			} else {
@@ -66,35 +66,35 @@ namespace GoogleSheets{
 			string reader = context.GetInput("reader");
 			string startModified = context.GetInput("startmodifieddate");
 			string endModified = context.GetInput("endmodifieddate");
-			if (!ErrorContext.IsNullOrEmpty(title)) {
-				url = url + "&title=" + ErrorContext.UrlEncode(title);
+			if (!Util.IsNullOrEmpty(title)) {
+				url = url + "&title=" + Util.UrlEncode(title);
 			}
-			if (ErrorContext.ToBool(context.GetInput("titleexact"), false)) {
+			if (Util.ToBool(context.GetInput("titleexact"), false)) {
 				url += "&title-exact=true";
 			}
-			if (!ErrorContext.IsNullOrEmpty(startModified)) {
+			if (!Util.IsNullOrEmpty(startModified)) {
 				url = url + "&edited-min=" + FormatDate(startModified);
 			}
-			if (!ErrorContext.IsNullOrEmpty(endModified)) {
+			if (!Util.IsNullOrEmpty(endModified)) {
 				url = url + "&edited-max=" + FormatDate(endModified);
 			}
-			if (ErrorContext.ToBool(context.GetInput("showdeleted"), false)) {
+			if (Util.ToBool(context.GetInput("showdeleted"), false)) {
 				url += "&showdeleted=true";
 			}
-			if (ErrorContext.ToBool(context.GetInput("showfolders"), false)) {
+			if (Util.ToBool(context.GetInput("showfolders"), false)) {
 				url += "&showfolders=true";
 			}
-			if (!ErrorContext.IsNullOrEmpty(owner)) {
-				url = url + "&owner=" + ErrorContext.UrlEncode(owner);
+			if (!Util.IsNullOrEmpty(owner)) {
+				url = url + "&owner=" + Util.UrlEncode(owner);
 			}
-			if (!ErrorContext.IsNullOrEmpty(writer)) {
-				url = url + "&writer=" + ErrorContext.UrlEncode(writer);
+			if (!Util.IsNullOrEmpty(writer)) {
+				url = url + "&writer=" + Util.UrlEncode(writer);
 			}
-			if (!ErrorContext.IsNullOrEmpty(reader)) {
-				url = url + "&reader=" + ErrorContext.UrlEncode(reader);
+			if (!Util.IsNullOrEmpty(reader)) {
+				url = url + "&reader=" + Util.UrlEncode(reader);
 			}
-			if (!ErrorContext.IsNullOrEmpty(query)) {
-				url = url + "&q=" + ErrorContext.UrlEncode(query);
+			if (!Util.IsNullOrEmpty(query)) {
+				url = url + "&q=" + Util.UrlEncode(query);
 			}
 			string pageUrl = url;
 			int itemNumber = 1;
@@ -106,7 +106,7 @@ namespace GoogleSheets{
 				} catch (ApiException ex) {
 					// The response is still empty whenever the send throws, so in practice the
 					// exception itself is what gets wrapped.
-					if (!ErrorContext.IsNullOrEmpty(response)) {
+					if (!Util.IsNullOrEmpty(response)) {
 						throw new ParameterMissingException(response);
 					}
 					throw new ParameterMissingException(ex);
@@ -158,7 +158,7 @@ namespace GoogleSheets{
 						break;
 					}
 				}
-			} while (!ErrorContext.IsNullOrEmpty(pageUrl));
+			} while (!Util.IsNullOrEmpty(pageUrl));
 		}
 
 		public string GetInfo(){

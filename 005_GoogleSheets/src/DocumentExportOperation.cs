@@ -28,7 +28,7 @@ namespace GoogleSheets
 			
 			// Unlike the other operations, which only initialise on this platform, export refuses
 			// to run.
-			if(ErrorContext.s())
+			if(Util.s())
 			{
 				throw ErrorFactory2.j("DocsExportException", "This operation is not supported in the GAE platform.");
 			}
@@ -52,7 +52,7 @@ namespace GoogleSheets
 			format = l.HY("format").ToLower();
 			charset = l.HY("charset");
 			
-			if( (ErrorContext.fY(name))  &&  (ErrorContext.fY(id)) )
+			if( (Util.fY(name))  &&  (Util.fY(id)) )
 				throw ErrorFactory2.j("DocsExportException", "You must specify either name or Id.");
 				
 			// get doc id
@@ -83,11 +83,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("csv"))
 				{
-					link = link + "&exportFormat=csv&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=csv&gid=" + Util.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("pdf"))
 				{
-					link = link + "&exportFormat=pdf&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=pdf&gid=" + Util.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("ods"))
 				{
@@ -95,11 +95,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("tsv"))
 				{
-					link = link + "&exportFormat=tsv&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=tsv&gid=" + Util.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("html"))
 				{
-					link = link + "&exportFormat=html&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=html&gid=" + Util.fV(l.HY("sheet"));
 				}
 			}
 			//////////////////////////////////////////////
@@ -107,25 +107,25 @@ namespace GoogleSheets
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("document"))
 			{
-				link = codedocuments + ErrorContext.fV(ids[1]);
+				link = codedocuments + Util.fV(ids[1]);
 				// Documents send the format both as exportFormat and as format.
-				link = link  +  "&exportFormat=" + ErrorContext.fV(format)  +  "&format=" + ErrorContext.fV(format);
+				link = link  +  "&exportFormat=" + Util.fV(format)  +  "&format=" + Util.fV(format);
 			}
 			//////////////////////////////////////////////
 			// PRESENTATIONS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("presentation"))
 			{
-				link = codepresentation + ErrorContext.fV(ids[1]);
-				link = link + "&exportFormat=" + ErrorContext.fV(format);
+				link = codepresentation + Util.fV(ids[1]);
+				link = link + "&exportFormat=" + Util.fV(format);
 			}
 			//////////////////////////////////////////////
 			// DRAWINGS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("drawing"))
 			{
-				link = codedrawings + ErrorContext.fV(ids[1]);
-				link = link + "&exportFormat=" + ErrorContext.fV(format);
+				link = codedrawings + Util.fV(ids[1]);
+				link = link + "&exportFormat=" + Util.fV(format);
 			}
 			//////////////////////////////////////////////
 			// PDF - link from document data
@@ -133,7 +133,7 @@ namespace GoogleSheets
 			else if(ids[0].ToLower().Equals("pdf")  ||  ids[0].ToLower().Equals("file"))
 			{
 				s = l.HY("pdflink");
-				if(!ErrorContext.fY(s))
+				if(!Util.fY(s))
 				{
 					link = s;
 				}
@@ -151,13 +151,13 @@ namespace GoogleSheets
 			response = SendRequestWithVersion(GoogleServiceBase.GetAction, "", s, link, "3.0");
 			
 			// convert to bytes
-			if(ErrorContext.fY(charset))
+			if(Util.fY(charset))
 			{
-				data = ErrorContext.ak(response);
+				data = Util.ak(response);
 			}
 			else
 			{
-				data = ErrorContext.KL(response, charset);
+				data = Util.KL(response, charset);
 			}
 			
 			// An empty byte array is reported as an error before any file is written.
@@ -166,9 +166,9 @@ namespace GoogleSheets
 				throw ErrorFactory2.j("DocsExportException", "No data was returned from the export.");
 			}
 			
-			if(!ErrorContext.fY(l.HY("localfile")))
+			if(!Util.fY(l.HY("localfile")))
 			{
-				ErrorContext.E(l, data, l.HY("localfile"));
+				Util.E(l, data, l.HY("localfile"));
 			}
 			// size is the length in characters of the response string, which can differ from the
 			// number of bytes written.

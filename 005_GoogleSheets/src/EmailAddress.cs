@@ -22,7 +22,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = ErrorContext.IsNullOrEmpty(this.address);
+			bool flag = Util.IsNullOrEmpty(this.address);
 			if (flag)
 			{
 				result = "";

@@ -6,9 +6,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (ErrorContext.s())
+			if (Util.s())
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			this.agt = context;
 
@@ -17,7 +17,7 @@ namespace GoogleSheets
 			try
 			{
 				JsonObjectMap headers = new JsonObjectMap();
-				if (!ErrorContext.fY(context.HY("etag")))
+				if (!Util.fY(context.HY("etag")))
 				{
 					headers.p("If-Match", context.HY("etag"));
 				}
@@ -32,7 +32,7 @@ namespace GoogleSheets
 			{
 				// When the call fails, the response body is raised if there is one, and the
 				// exception is raised otherwise.
-				if (!ErrorContext.fY(response))
+				if (!Util.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}

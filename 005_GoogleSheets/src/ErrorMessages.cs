@@ -33,7 +33,7 @@ namespace GoogleSheets {
                     if (source.Equals(ErrorFactory4.m))
                     {
                          string val = javaMap.m(dest);
-                         if (!ErrorContext.fY(val))
+                         if (!Util.fY(val))
                          {
                               retVal = val;
                          }

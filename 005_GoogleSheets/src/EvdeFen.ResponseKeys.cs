@@ -72,7 +72,7 @@ namespace GoogleSheets
       this.LoadSettings();
       // Registers the JSON error paths with EQUALS matching, so a retry happens only when the code
       // equals one of the listed values exactly.
-      ErrorContext.R(dbf, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
+      Util.R(dbf, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
     }
 
     //Serialization
@@ -122,7 +122,7 @@ namespace GoogleSheets
 
       try
       {
-        count = ErrorContext.PM(Table.GetExtraInfo("other:columnCount"));
+        count = Util.PM(Table.GetExtraInfo("other:columnCount"));
       }
       catch (Exception)
       {
@@ -141,7 +141,7 @@ namespace GoogleSheets
 
       try
       {
-        count = ErrorContext.PM(Table.GetExtraInfo("other:rowCount"));
+        count = Util.PM(Table.GetExtraInfo("other:rowCount"));
       }
       catch (Exception)
       {
@@ -156,9 +156,9 @@ namespace GoogleSheets
       // Stored procedures and table names that are empty or equal to "sheets" stop after the
       // settings and column setup, so Range and Table stay unset in those cases.
       bool isProcedure = false;
-      ShowEmptyRows = ErrorContext.Ys(dbf.Hr("showEmptyRows"), false);
-      HasHeader = ErrorContext.Ys(dbf.Hr("header"), true);
-      PageSize = ErrorContext.YD(base.u.GetConnectionProperty("PageSize"), 1000);
+      ShowEmptyRows = Util.Ys(dbf.Hr("showEmptyRows"), false);
+      HasHeader = Util.Ys(dbf.Hr("header"), true);
+      PageSize = Util.YD(base.u.GetConnectionProperty("PageSize"), 1000);
 
       //The following should only happen here if we do not have a stored procedure.
       bool skipStatement = (l == null ? true : l.IsStoredProcedure());
@@ -175,7 +175,7 @@ namespace GoogleSheets
 
       // The setup must run in order: resolve the range from the table name, load the table info,
       // then apply the table's own range, which can replace the one just resolved.
-      if (ErrorContext.fY(base.M) || ErrorContext.YP(base.M, "sheets") || isProcedure)
+      if (Util.fY(base.M) || Util.YP(base.M, "sheets") || isProcedure)
       {
         return;
       }
@@ -187,7 +187,7 @@ namespace GoogleSheets
       // does not parse, it falls back to 0.
       if (!dbg.y())
       {
-        HeaderIndex = ErrorContext.YD(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
+        HeaderIndex = Util.YD(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
       }
     }
 
@@ -197,7 +197,7 @@ namespace GoogleSheets
     /// </summary>
     private void ApplyTableRange(EvdeFen.Sql.TableInfo table)
     {
-      bool noUserRange = !ErrorContext.Ys(table.GetExtraInfo("other:IsUserDefine"), false) || ErrorContext.fY(table.GetExtraInfo("other:Range"));
+      bool noUserRange = !Util.Ys(table.GetExtraInfo("other:IsUserDefine"), false) || Util.fY(table.GetExtraInfo("other:Range"));
 
       if (!noUserRange)
       {
@@ -266,7 +266,7 @@ namespace GoogleSheets
         while (names.HS())
         {
           string name = (string)names.HQ();
-          check = ErrorContext.YP("Id", name);
+          check = Util.YP("Id", name);
 
           if (!check)
           {
@@ -317,7 +317,7 @@ namespace GoogleSheets
         {
           // When the sheet has a header, an unknown column is an error. Without a header, the
           // column name is treated as a column letter and a column is created on the fly.
-          known = ErrorContext.Ys(dbf.Hr("Header"), true);
+          known = Util.Ys(dbf.Hr("Header"), true);
 
           if (known)
           {
@@ -380,7 +380,7 @@ namespace GoogleSheets
       else //We want to scan.
       {
         int offset = 0, rowCount = 0;
-        bool hasHeader = ErrorContext.Ys(dbf.Hr("Header"), true);
+        bool hasHeader = Util.Ys(dbf.Hr("Header"), true);
 
         check = (l != null) && (l.GetStatementType() == EvdeFen.Sql.StatementType.SELECT);
 
@@ -403,7 +403,7 @@ namespace GoogleSheets
         {
           // Writes that are not SELECTs scan the RowScanDepth setting, which defaults to 100 rows,
           // plus one more row for the header when there is one.
-          rowCount = ErrorContext.YD(dbf.Hr("RowScanDepth"), 100);
+          rowCount = Util.YD(dbf.Hr("RowScanDepth"), 100);
         }
 
         check = hasHeader;
@@ -483,7 +483,7 @@ namespace GoogleSheets
     private static string BuildKeyParameter(Item request)
     {
       // An empty API key leaves out the &key parameter altogether rather than sending it blank.
-      string parameter = ErrorContext.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
+      string parameter = Util.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
       return parameter;
     }
 
@@ -497,7 +497,7 @@ namespace GoogleSheets
     {
       // The sheet name is put in single quotes so names containing spaces still work in A1
       // notation, for example 'My Sheet'!A1:C5.
-      string reference = "'" + ErrorContext.fV(GetSheetName()) + "'!" + ErrorContext.fV(GetRange().ToA1Notation());
+      string reference = "'" + Util.fV(GetSheetName()) + "'!" + Util.fV(GetRange().ToA1Notation());
       return reference;
     }
 
@@ -510,15 +510,15 @@ namespace GoogleSheets
       EvdeFen.Sql.ColumnInfo column = dbg.R(columnName);
       // The stored ordinal is 1-based, so ordinal 3 becomes index 2. Without a stored value, the
       // schema position plus 1, minus 1, gives the schema position itself.
-      int ordinal = ErrorContext.YD(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
+      int ordinal = Util.YD(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
 
       if (ordinal == -1)
       {
-        if (ErrorContext.YP(dbf.Hr("orientation"), "COLUMNS"))
+        if (Util.YP(dbf.Hr("orientation"), "COLUMNS"))
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
-          ordinal = ErrorContext.YD(StringHelper.L(columnName, 1), -1);
+          ordinal = Util.YD(StringHelper.L(columnName, 1), -1);
         }
         else
         {
@@ -542,16 +542,16 @@ namespace GoogleSheets
     {
       string orientation = dbf.Hr("Orientation");
 
-      bool check = ErrorContext.Ys(dbf.Hr("AutoAdjustRange"), false);
+      bool check = Util.Ys(dbf.Hr("AutoAdjustRange"), false);
 
       if (check)
       {
-        int rowId = ErrorContext.YD(row.Hr("id"), 0);
+        int rowId = Util.YD(row.Hr("id"), 0);
         int columnIndex = GetColumnOrdinal(columnName);
 
         // Columns and rows swap roles in COLUMNS orientation. Sizes reported as -1 (unknown) never
         // count as fitting, so they also trigger an expansion.
-        check = (!ErrorContext.YP(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!ErrorContext.YP(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
+        check = (!Util.YP(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!Util.YP(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
 
         if (!check)
         {

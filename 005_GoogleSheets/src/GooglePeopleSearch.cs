@@ -9,36 +9,36 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !ErrorContext.s();
+			bool flag = !Util.s();
 			if (!flag)
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			agt = context;
 			// The query parameter is always appended first, so every later parameter can be joined
 			// with "&".
 			string url = ApiClientBase2.p + "people/";
 			string query = context.HY("query");
-			url = url + "?query=" + ErrorContext.fV(query);
+			url = url + "?query=" + Util.fV(query);
 			string language = context.HY("language");
 			// Optional parameters are appended only when the input is non-empty, so the service
 			// applies its own defaults otherwise.
-			flag = ErrorContext.fY(language);
+			flag = Util.fY(language);
 			if (!flag)
 			{
-				url = url + "&language=" + ErrorContext.fV(language);
+				url = url + "&language=" + Util.fV(language);
 			}
 			string maxResults = context.HY("maxresults");
-			flag = ErrorContext.fY(maxResults);
+			flag = Util.fY(maxResults);
 			if (!flag)
 			{
-				url = url + "&maxResults=" + ErrorContext.fV(maxResults);
+				url = url + "&maxResults=" + Util.fV(maxResults);
 			}
 			string pageToken = context.HY("pagetoken");
-			flag = ErrorContext.fY(pageToken);
+			flag = Util.fY(pageToken);
 			if (!flag)
 			{
-				url = url + "&pageToken=" + ErrorContext.fV(pageToken);
+				url = url + "&pageToken=" + Util.fV(pageToken);
 			}
 			string response = this.SendRequest(GoogleServiceBase.GetAction, null, null, url);
 			this.h = new JsonReader();

@@ -12,8 +12,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (ErrorContext.s())
-            ErrorContext.OU(context, null);
+         if (Util.s())
+            Util.OU(context, null);
          
          agt = context;
          
@@ -22,7 +22,7 @@ namespace GoogleSheets
          String title = context.HY("title");
 
          // Input validation.
-         if (ErrorContext.fY(title))
+         if (Util.fY(title))
             throw new ParameterMissingException("The 'title' parameter must be specified.");
          
          // The body holds only the title. The id, updated time and other fields shown in Describe
@@ -39,7 +39,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.InsertAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!ErrorContext.fY(response)) {
+            if (!Util.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

@@ -34,17 +34,17 @@ namespace GoogleSheets
 
             bool flag;
 
-            flag = !ErrorContext.s();
+            flag = !Util.s();
             if (!flag)
             {
-                ErrorContext.OU(context, null);
+                Util.OU(context, null);
             }
             
             this.agt = context;
             authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
             url = TasksApiBase.TasksBaseUrl + "lists/";
             taskListId = context.HY("tasklistid");
-            flag = !ErrorContext.fY(taskListId);
+            flag = !Util.fY(taskListId);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'tasklistid' parameter must be specified.");
@@ -56,13 +56,13 @@ namespace GoogleSheets
             parent = context.HY("parent");
             previous = context.HY("previous");
             
-            flag = ErrorContext.fY(parent);
+            flag = Util.fY(parent);
             if (!flag)
             {
                 url = url + "?parent=" + parent;
             }
 
-            flag = ErrorContext.fY(previous);
+            flag = Util.fY(previous);
             if (!flag)
             {
                 // The "?" test lets previous follow parent with "&", or start the query when no
@@ -71,7 +71,7 @@ namespace GoogleSheets
             }
             
             title = context.HY("title");
-            flag = !ErrorContext.fY(title);
+            flag = !Util.fY(title);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'title' parameter must be specified.");
@@ -83,14 +83,14 @@ namespace GoogleSheets
             task.p((object)"title", (object)title);
 
             notes = context.HY("notes");
-            flag = ErrorContext.fY(notes);
+            flag = Util.fY(notes);
             if (!flag)
             {
                 task.p((object)"notes", (object)notes);
             }
 
             due = context.HY("due");
-            flag = ErrorContext.fY(due);
+            flag = Util.fY(due);
             if (!flag)
             {
                 task.p((object)"due", (object)due);
@@ -106,7 +106,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-              flag = ErrorContext.fY(response);
+              flag = Util.fY(response);
               if (!flag)
               {
                 throw new ParameterMissingException(response);

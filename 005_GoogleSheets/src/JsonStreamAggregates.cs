@@ -195,7 +195,7 @@ namespace GoogleSheets
                                 this.scopes.PopScope();
                             }
                         }
-                        else if (ErrorContext.fY(e) ||
+                        else if (Util.fY(e) ||
                         (base.N.Q() != 0 &&
                         base.N.Q() != 1))
                         {
@@ -228,7 +228,7 @@ namespace GoogleSheets
         {
             int k;
             string l;
-            if (IsPending && ErrorContext.fY(e))
+            if (IsPending && Util.fY(e))
             {
                 if (EndsWithArray)
                 {

@@ -16,8 +16,8 @@ namespace GoogleSheets
     {
       string feedUrl=ContactsFeedClient.DefaultGroupsFeedUrl;
 
-      if(ErrorContext.s())
-        ErrorContext.OU(context,null);
+      if(Util.s())
+        Util.OU(context,null);
 
       // parse input
       agt=context;
@@ -27,7 +27,7 @@ namespace GoogleSheets
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty, so an omitted input leaves the
       // service default in place.
-      if(!ErrorContext.fY(maxResults))
+      if(!Util.fY(maxResults))
       {
         // The input is passed through BoolParser.W and the result is turned back into text before
         // it is sent.
@@ -35,13 +35,13 @@ namespace GoogleSheets
       }
 
       string startIndex=context.HY("startindex");
-      if(!ErrorContext.fY(startIndex))
+      if(!Util.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.W(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
-      if(!ErrorContext.fY(startModifiedDate))
+      if(!Util.fY(startModifiedDate))
       {
         string formattedDate;
         // Any failure from FormatDate is turned into an error that names the bad input, so the raw
@@ -60,7 +60,7 @@ namespace GoogleSheets
       }
 
       string endModifiedDate=context.HY("endmodifieddate");
-      if(!ErrorContext.fY(endModifiedDate))
+      if(!Util.fY(endModifiedDate))
       {
         string formattedDate;
         try
@@ -75,7 +75,7 @@ namespace GoogleSheets
       }
 
       string showDeleted=context.HY("showdeleted");
-      if(!ErrorContext.fY(showDeleted))
+      if(!Util.fY(showDeleted))
       {
         // The value is normalized through BoolParser.g before it goes into the query.
         queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
@@ -86,7 +86,7 @@ namespace GoogleSheets
 
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,feedUrl,"3.0");
 
-      if(ErrorContext.fY(response))
+      if(Util.fY(response))
         throw ErrorFactory2.j("ContactGroupListException","No results were returned.");
 
       Reader=new FeedCacheSettings();

@@ -16,8 +16,8 @@ namespace GoogleSheets
     {
       string feedUrl;
 
-      if(ErrorContext.s())
-        ErrorContext.OU(context,null);
+      if(Util.s())
+        Util.OU(context,null);
 
       // parse input
       agt=context;
@@ -25,7 +25,7 @@ namespace GoogleSheets
 
       // An empty domain uses the default contacts feed; any other value builds the feed URL for
       // that domain.
-      if(ErrorContext.fY(context.HY("domain")))
+      if(Util.fY(context.HY("domain")))
       {
         feedUrl=ContactsFeedClient.DefaultContactsFeedUrl;
       }
@@ -38,19 +38,19 @@ namespace GoogleSheets
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
       // BoolParser.W and are sent as text.
-      if(!ErrorContext.fY(maxResults))
+      if(!Util.fY(maxResults))
       {
         queryParams.p("max-results",(""+BoolParser.W(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
-      if(!ErrorContext.fY(startIndex))
+      if(!Util.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.W(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
-      if(!ErrorContext.fY(startModifiedDate))
+      if(!Util.fY(startModifiedDate))
       {
         string formattedDate;
         // A date that FormatDate cannot handle is reported with the input text rather than the
@@ -68,7 +68,7 @@ namespace GoogleSheets
       }
 
       string endModifiedDate=context.HY("endmodifieddate");
-      if(!ErrorContext.fY(endModifiedDate))
+      if(!Util.fY(endModifiedDate))
       {
         string formattedDate;
         try
@@ -83,20 +83,20 @@ namespace GoogleSheets
       }
 
       string group=context.HY("group");
-      if(!ErrorContext.fY(group))
+      if(!Util.fY(group))
       {
         // The group value is sent unchanged; the operation description asks for a group id here.
         queryParams.p("group",group);
       }
 
       string showDeleted=context.HY("showdeleted");
-      if(!ErrorContext.fY(showDeleted))
+      if(!Util.fY(showDeleted))
       {
         queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
       }
 
       string query=context.HY("query");
-      if(!ErrorContext.fY(query))
+      if(!Util.fY(query))
       {
         // The search text is sent unchanged as q, a full-text query on contact fields.
         queryParams.p("q",query);
@@ -109,7 +109,7 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,this.authToken,feedUrl,"3.0");
 
       // An empty response is raised as an error instead of parsing an empty feed.
-      if(ErrorContext.fY(response))
+      if(Util.fY(response))
         throw ErrorFactory2.j("ContactListException","No results were returned.");
 
       Reader=new FeedCacheSettings();

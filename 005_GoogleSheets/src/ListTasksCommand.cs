@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (ErrorContext.s())
-            ErrorContext.OU(context, null);
+         if (Util.s())
+            Util.OU(context, null);
          
          agt = context;
          
@@ -23,7 +23,7 @@ namespace GoogleSheets
          String taskListId = context.HY("tasklistid");
 
          // Input validation.
-         if (ErrorContext.fY(taskListId))
+         if (Util.fY(taskListId))
             throw new ParameterMissingException("The 'tasklistid' parameter must be specified.");
          
          // The path becomes lists/{tasklistid}/tasks. The id has to be in the path before the
@@ -39,44 +39,44 @@ namespace GoogleSheets
          String updatedMin = context.HY("updatedmin");
          // showcompleted defaults to true, while showdeleted and showhidden default to false.
          // Describe states the same defaults, so change both places together.
-         bool showCompleted = ErrorContext.Ys(context.HY("showcompleted"), true);
-         bool showDeleted = ErrorContext.Ys(context.HY("showdeleted"), false);
-         bool showHidden = ErrorContext.Ys(context.HY("showhidden"), false);
+         bool showCompleted = Util.Ys(context.HY("showcompleted"), true);
+         bool showDeleted = Util.Ys(context.HY("showdeleted"), false);
+         bool showHidden = Util.Ys(context.HY("showhidden"), false);
          // The three flags are always sent, so this first parameter can open the query with "?"
          // and every later one can use "&". For tasklistid "abc", the URL so far ends in
          // lists/abc/tasks?showCompleted=...
-         url = url + "?showCompleted=" + ErrorContext.fx(showCompleted);
-         url = url + "&showDeleted=" + ErrorContext.fx(showDeleted);
-         url = url + "&showHidden=" + ErrorContext.fx(showHidden);
+         url = url + "?showCompleted=" + Util.fx(showCompleted);
+         url = url + "&showDeleted=" + Util.fx(showDeleted);
+         url = url + "&showHidden=" + Util.fx(showHidden);
          
          // Each optional filter is appended only when the fY check on it fails, in the order
          // listed. Values go in exactly as supplied, so a timestamp such as
          // 2010-10-15T11:03:47.681Z reaches the URL unchanged.
-         if (!ErrorContext.fY(maxResults)) {
+         if (!Util.fY(maxResults)) {
             url = url + "&maxResults=" + maxResults;
          }
          
-         if (!ErrorContext.fY(pageToken)) {
+         if (!Util.fY(pageToken)) {
             url = url + "&pageToken=" + pageToken;
          }
          
-         if (!ErrorContext.fY(completedMax)) {
+         if (!Util.fY(completedMax)) {
             url = url + "&completedMax=" + completedMax;
          }
          
-         if (!ErrorContext.fY(completedMin)) {
+         if (!Util.fY(completedMin)) {
             url = url + "&completedMin=" + completedMin;
          }
          
-         if (!ErrorContext.fY(dueMax)) {
+         if (!Util.fY(dueMax)) {
             url = url + "&dueMax=" + dueMax;
          }
          
-         if (!ErrorContext.fY(dueMin)) {
+         if (!Util.fY(dueMin)) {
             url = url + "&dueMin=" + dueMin;
          }
          
-         if (!ErrorContext.fY(updatedMin)) {
+         if (!Util.fY(updatedMin)) {
             url = url + "&updatedMin=" + updatedMin;
          }
 
@@ -85,7 +85,7 @@ namespace GoogleSheets
             response = base.SendRequest(GoogleServiceBase.GetAction, null, authToken, url);
          }
          catch (ApiException ex) {
-            if (!ErrorContext.fY(response)) {
+            if (!Util.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

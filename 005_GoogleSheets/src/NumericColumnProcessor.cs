@@ -29,10 +29,10 @@ namespace GoogleSheets
 			foreach (string key in this.textColumns)
 			{
 				string value = a.Hr(key);
-				if (!ErrorContext.fY(value))
+				if (!Util.fY(value))
 				{
 					// Every "%" in the value is replaced with nothing, wherever it appears.
-					a.YT(key, ErrorContext.aS(value, "%", ""));
+					a.YT(key, Util.aS(value, "%", ""));
 				}
 			}
 		}

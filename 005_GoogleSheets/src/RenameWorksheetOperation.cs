@@ -40,7 +40,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            if (Util.s()) Util.OU(context, null);
             Config = context;
 
             // Get the access token
@@ -55,20 +55,20 @@ namespace GoogleSheets
             string name = context.HY("name");
 
             // Work out the operation's feed url
-            if (!ErrorContext.fY(feedLink))
+            if (!Util.fY(feedLink))
             {
                 feedUrl = feedLink;
             }
-            else if (!ErrorContext.fY(spreadsheetId))
+            else if (!Util.fY(spreadsheetId))
             {
                 feedUrl = GoogleSheetsBase.FeedsBaseUrl + @"worksheets/" + StringHelper.L(spreadsheetId, spreadsheetId.LastIndexOf("/") + 1) + @"/private/full";
             }
             else
             {
-                if (!ErrorContext.fY(name))
+                if (!Util.fY(name))
                 {
                     feedUrl = FindContentSource(context, token);
-                    if (ErrorContext.fY(feedUrl))
+                    if (Util.fY(feedUrl))
                         throw ErrorFactory2.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
@@ -98,7 +98,7 @@ namespace GoogleSheets
                     break;
                 }
             }
-            if (ErrorContext.fY(editLink))
+            if (Util.fY(editLink))
             {
                 throw ErrorFactory2.j("RenameWorksheetException",
                     "Sheet cannot be renamed: No sheet with name {0} can be found.", oldName);

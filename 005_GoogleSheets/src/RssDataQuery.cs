@@ -81,7 +81,7 @@ internal class RssDataQuery
                 nodeUri = GetNodeUri(child);
                 nodePrefix = GetNodePrefix(child);
                 localName = GetNodeLocalName(child);
-                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
+                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
                 {
                     // Registering the namespace before matching lets later lookups address these
                     // nodes through the synthetic prefix.
@@ -126,7 +126,7 @@ internal class RssDataQuery
                         nodePrefix = GetNodePrefix(child);
                         // Only when no exact match exists are names under a synthetic namespace
                         // compared without their prefix.
-                        if (!stepFound && !ErrorContext.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
+                        if (!stepFound && !Util.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
                         {
                             localName = StringHelper.L(localName, localName.IndexOf(':') + 1);
                         }
@@ -197,14 +197,14 @@ internal class RssDataQuery
             {
                 String nodeUri = GetNodeUri(child);
                 String nodePrefix = GetNodePrefix(child);
-                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
+                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
                 {
                     ApplySetting("CustomNamespace=" + nodeUri + ":" + namespaceBase + nodeUri);
                 }
                 String localName = GetNodeLocalName(child);
                 // A name that does not match is skipped before counting, so indexes stay
                 // contiguous among matching siblings.
-                if (!ErrorContext.fY(name) && !StringHelper.K(name, localName))
+                if (!Util.fY(name) && !StringHelper.K(name, localName))
                 {
                     continue;
                 }
@@ -355,7 +355,7 @@ internal class RssDataQuery
                     else
                     {
                         // A leaf record with no children stores its own text under its own name.
-                        if (!ErrorContext.fY(GetCurrentText()))
+                        if (!Util.fY(GetCurrentText()))
                         {
                             record.p(GetCurrentContent(), GetCurrentText());
                         }
@@ -399,7 +399,7 @@ internal class RssDataQuery
     private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, JsonObjectMap record)
     {
         String prefix = "";
-        if (!ErrorContext.fY(parentName))
+        if (!Util.fY(parentName))
         {
             prefix = parentName + "_";
         }
@@ -467,7 +467,7 @@ internal class RssDataQuery
         {
             int at = expression.IndexOf('@');
             expression = StringHelper.L(expression, at + 1);
-            String[] parts = ErrorContext.KK(expression, ':');
+            String[] parts = Util.KK(expression, ':');
             if (parts.Length > 1)
             {
                 namespacePrefix = parts[0];
@@ -497,7 +497,7 @@ internal class RssDataQuery
                     if (!raw && Source != null)
                     {
                         attributeName = MapAttributeName(Source, attributeName);
-                        if (!ErrorContext.fY(Source.aS("attrname", position)))
+                        if (!Util.fY(Source.aS("attrname", position)))
                         {
                             attributeName = Source.aS("attrname", position);
                         }
@@ -508,7 +508,7 @@ internal class RssDataQuery
                     }
                     if (raw)
                     {
-                        attributeName = ErrorContext.fl(attributeName);
+                        attributeName = Util.fl(attributeName);
                         // Raw values are stored as name="value" text.
                         value = attributeName + "=\"" + value + "\"";
                     }
@@ -552,7 +552,7 @@ internal class RssDataQuery
                 // The attribute step is removed so that only the element part of the expression is
                 // expanded.
                 relativePath = StringHelper.Substring(relativePath, 0, relativePath.LastIndexOf('/'));
-                String[] parts = ErrorContext.KK(attributeName, ':');
+                String[] parts = Util.KK(attributeName, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -592,7 +592,7 @@ internal class RssDataQuery
                     renamed = true;
                 }
                 String configuredName = Source.aS("attrname", position);
-                if (!ErrorContext.fY(configuredName))
+                if (!Util.fY(configuredName))
                 {
                     mappedName = configuredName;
                     renamed = true;
@@ -613,7 +613,7 @@ internal class RssDataQuery
                             found = true;
                             if (raw)
                             {
-                                attributeName = ErrorContext.fl(attributeName);
+                                attributeName = Util.fl(attributeName);
                                 value = attributeName + "=\"" + value + "\"";
                             }
                             break;
@@ -633,7 +633,7 @@ internal class RssDataQuery
                     }
                 }
                 // Without a rename the key is the expression minus its leading "@" or "/" marker.
-                key = ErrorContext.fl(TrimLeadingMarker(expression));
+                key = Util.fl(TrimLeadingMarker(expression));
                 if (renamed)
                 {
                     key = mappedName;
@@ -675,7 +675,7 @@ internal class RssDataQuery
     /// </summary>
     public void ApplySetting(String setting)
     {
-        String[] pair = ErrorContext.KK(setting, '=');
+        String[] pair = Util.KK(setting, '=');
         if (pair.Length != 2)
         {
             // Text with no "=" or more than one yields a pair count other than 2 and is rejected.
@@ -759,9 +759,9 @@ internal class RssDataQuery
         }
         else
         {
-            if (!ErrorContext.fY(attribute))
+            if (!Util.fY(attribute))
             {
-                String[] parts = ErrorContext.KK(attribute, ':');
+                String[] parts = Util.KK(attribute, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -783,7 +783,7 @@ internal class RssDataQuery
                 return value;
             }
             SetCurrentPath(path);
-            if (ErrorContext.fY(attribute))
+            if (Util.fY(attribute))
             {
                 value = GetCurrentText();
             }
@@ -806,7 +806,7 @@ internal class RssDataQuery
             while (keys.HS())
             {
                 String key = (String)keys.HQ();
-                if (!ErrorContext.fY(attribute))
+                if (!Util.fY(attribute))
                 {
                     if (key.Equals(attribute) || key.Equals(TrimLeadingMarker(attribute)))
                     {
@@ -835,10 +835,10 @@ internal class RssDataQuery
             return name;
         }
         String mapped = "";
-        String[] segments = ErrorContext.KK(name, '_');
+        String[] segments = Util.KK(name, '_');
         for (int segment = 0; segment < segments.Length; segment++)
         {
-            String[] parts = ErrorContext.KK(segments[segment], ':');
+            String[] parts = Util.KK(segments[segment], ':');
             if (segment > 0)
             {
                 mapped += "_";
@@ -897,7 +897,7 @@ internal class RssDataQuery
         {
             return;
         }
-        if (!ErrorContext.fY(attribute))
+        if (!Util.fY(attribute))
         {
             attributePaths = new String[1];
             if (!attribute.StartsWith("@"))
@@ -943,7 +943,7 @@ internal class RssDataQuery
                         }
                         if (matched)
                         {
-                            if (ErrorContext.fY(attribute))
+                            if (Util.fY(attribute))
                             {
                                 // The record's source path, stored under "rss:title", locates its
                                 // node.
@@ -980,7 +980,7 @@ internal class RssDataQuery
                 for (int index = 0 ; index < matches.R(); index++)
                 {
                     SetCurrentPath((String)matches.I(index));
-                    if (ErrorContext.fY(attribute))
+                    if (Util.fY(attribute))
                     {
                         Source.ar(name + "#", GetCurrentText());
                     }
@@ -1079,7 +1079,7 @@ internal class RssDataQuery
     }
     public virtual bool HasXPath(String path)
     {
-        bool result = ErrorContext.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
+        bool result = Util.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
         return result;
     }
     public virtual String GetCurrentName()

@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            if (Util.s()) Util.OU(context, null);
             Config = context;
 
             // The edit url
@@ -28,7 +28,7 @@ namespace GoogleSheets
             // the new cell value
             string value = context.HY("value");
 
-            if (ErrorContext.fY(value))
+            if (Util.fY(value))
             {
                 throw ErrorFactory2.j("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
             }
@@ -52,21 +52,21 @@ namespace GoogleSheets
             string feedLink = context.HY("feedlink");
 
             // use specified listfeed
-            if (!ErrorContext.fY(cellsFeed))
+            if (!Util.fY(cellsFeed))
             {
                 editUrl = cellsFeed;
             }
-            else if (!ErrorContext.fY(worksheetId))
+            else if (!Util.fY(worksheetId))
             {
                 editUrl = worksheetId.Replace("/worksheets/", "/cells/") + "/private/full";
             }
             else
             {
-                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
+                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
                 {
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     editUrl = LoadWorksheetInfo(context, token);
-                    if (ErrorContext.fY(editUrl))
+                    if (Util.fY(editUrl))
                         throw ErrorFactory2.j("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
@@ -90,7 +90,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-                if (!ErrorContext.fY(response))
+                if (!Util.fY(response))
                 {
                     throw new ParameterMissingException(response);
                 }

@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (ErrorContext.s())
-            ErrorContext.OU(context, null);
+         if (Util.s())
+            Util.OU(context, null);
          
          agt = context;
          
@@ -25,7 +25,7 @@ namespace GoogleSheets
          String taskId = context.HY("taskid");
 
          // Input validation.
-         if (ErrorContext.fY(taskListId) || ErrorContext.fY(taskId))
+         if (Util.fY(taskListId) || Util.fY(taskId))
             throw new ParameterMissingException("The 'tasklistid' and 'taskid' parameter must be specified.");
          
          // The path becomes lists/{tasklistid}/tasks/{taskid}, for example lists/abc/tasks/t1.
@@ -69,7 +69,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.UpdateAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!ErrorContext.fY(response)) {
+            if (!Util.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

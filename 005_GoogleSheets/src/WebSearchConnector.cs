@@ -11,10 +11,10 @@ namespace GoogleSheets
 
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !ErrorContext.s();
+			bool flag = !Util.s();
 			if (!flag)
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			agt = context;
 			HttpClientSettings settings = new HttpClientSettings(context.lG());
@@ -30,26 +30,26 @@ namespace GoogleSheets
 			//Build the query string for the web service to search.
 			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + ErrorContext.fV(context.HY("search")));
+			url.bH("v=1.0&q=" + Util.fV(context.HY("search")));
 			// The results size is lowercased and appended without URL encoding.
 			url.bH("&rsz=" + context.HY("results").ToLower());
 			string start = context.HY("start");
-			flag = ErrorContext.fY(start);
+			flag = Util.fY(start);
 			if (!flag)
 			{
-				url.bH("&start=" + ErrorContext.fV(start));
+				url.bH("&start=" + Util.fV(start));
 			}
 			string safeSearch = context.HY("safesearch");
-			flag = ErrorContext.fY(safeSearch);
+			flag = Util.fY(safeSearch);
 			if (!flag)
 			{
 				url.bH("&safe=" + safeSearch.ToLower());
 			}
 			string apiKey = context.HY("apikey");
-			flag = ErrorContext.fY(context.HY("apikey"));
+			flag = Util.fY(context.HY("apikey"));
 			if (!flag)
 			{
-				url.bH("&key=" + ErrorContext.fV(apiKey));
+				url.bH("&key=" + Util.fV(apiKey));
 			}
 			settings.bJ(url.ToString());
 			HttpRequest request = new HttpRequest(settings);
