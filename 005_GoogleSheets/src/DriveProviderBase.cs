@@ -794,7 +794,7 @@ namespace GoogleSheets {
 
     public string Localize(string locale, string message) {
         string result = message;
-        if (locale.Equals(ErrorFactory4.m)) {
+        if (locale.Equals(CatalogMessageFormatter.m)) {
             string translated = this.translations.m(message);
             if (!Util.fY(translated)) {
                 result = translated;
@@ -804,7 +804,7 @@ namespace GoogleSheets {
     }
 
     public static ApiException Create(string title, string message, params Object[] args) {
-        return ErrorFactory4.C(Instance, title, message, args);
+        return CatalogMessageFormatter.C(Instance, title, message, args);
     }
 
     public static DriveException Instance = new DriveException();

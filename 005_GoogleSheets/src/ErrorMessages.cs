@@ -23,14 +23,14 @@ namespace GoogleSheets {
 
 		
 		/// <summary>
-		/// Replaces a message only when the source is ErrorFactory4.m and the map holds a non-empty
+		/// Replaces a message only when the source is CatalogMessageFormatter.m and the map holds a non-empty
 		/// entry for it; otherwise returns dest unchanged.
 		/// </summary>
 		public string GetMessage(string source, string dest) 
 		{
 		    string retVal = dest;
 		    
-                    if (source.Equals(ErrorFactory4.m))
+                    if (source.Equals(CatalogMessageFormatter.m))
                     {
                          string val = javaMap.m(dest);
                          if (!Util.fY(val))
@@ -42,13 +42,13 @@ namespace GoogleSheets {
 		}
 		
 		public static string FormatMessage(string format, params object[] args) {
-			string message = ErrorFactory4.e(Instance, format, args);
+			string message = CatalogMessageFormatter.e(Instance, format, args);
 			return message;
 		}
 	
 
 		public static ApiException CreateException(string code, string format, params object[] args) {
-			ApiException exception = ErrorFactory4.C(Instance, code, format, args);
+			ApiException exception = CatalogMessageFormatter.C(Instance, code, format, args);
 			return exception;
 		}
 		/// <summary>

@@ -18,7 +18,7 @@ namespace GoogleSheets {
 	/// hold translations for; messages are given in the language set, so they are formatted as
 	/// written.
 	/// </summary>
-	internal static class ErrorFactory4 {
+	internal static class CatalogMessageFormatter {
 		public static readonly string m = "ja";
 
 		public static string e(ErrorCatalogBase catalog, string format, params object[] args) {
