@@ -233,7 +233,7 @@ namespace GoogleSheets
             // Metadata tables are read-only, so any statement without a SELECT part is rejected
             // with status 400.
             if (query.GetSelect() == null)
-                throw ErrorFactory5.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
             SqlQueryStatement select = query.GetSelect();
             SqlTable sqlTable = select.GetTable();
             KeyIndexMap<string, TableInfo2> mapping = new KeyIndexMap<string, TableInfo2>();
@@ -2420,7 +2420,7 @@ namespace GoogleSheets
                     QueryParameter parameter = SqlApiHelpers.FindParameterByName(parameters, ((SqlValueExpression)columns[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw ErrorFactory5.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)columns[i]).GetParameterName() }));
+                        throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)columns[i]).GetParameterName() }));
                     }
                     results[i] = parameter.GetValueAsString();
                 }
@@ -2477,7 +2477,7 @@ namespace GoogleSheets
                 QueryParameter parameter = SqlApiHelpers.FindParameterByName(parameters, ((SqlValueExpression)exp).GetParameterName());
                 if (parameter == null)
                 {
-                    throw ErrorFactory5.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)exp).GetParameterName() }));
+                    throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)exp).GetParameterName() }));
                 }
                 return parameter.GetValueAsString();
             }

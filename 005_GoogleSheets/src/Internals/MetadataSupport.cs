@@ -113,7 +113,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>Makes the metadata's errors: Create gives the provider error of a status.</summary>
-	internal static class ErrorFactory5 {
+	internal static class MetadataErrorFactory {
 		public static ApiException Create(int status, string message) { return new ApiException(status.ToString(System.Globalization.CultureInfo.InvariantCulture), message); }
 	}
 
