@@ -133,7 +133,7 @@ namespace GoogleSheets
         /// <returns>An instance of Column[] describing the columns of the queried metadata object.</returns>
         public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
         {
-            TableInfo2 result;
+            ColumnSet result;
 
             if (Util.EqualsIC("sys_catalogs", table))
             {
@@ -236,7 +236,7 @@ namespace GoogleSheets
                 throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
             SqlQueryStatement select = query.GetSelect();
             SqlTable sqlTable = select.GetTable();
-            KeyIndexMap<string, TableInfo2> mapping = new KeyIndexMap<string, TableInfo2>();
+            KeyIndexMap<string, ColumnSet> mapping = new KeyIndexMap<string, ColumnSet>();
             // Column rewriting only runs when the FROM clause names a table. A query without one
             // skips the mapping and the visitors and goes straight to execution.
             if (sqlTable != null && !Util.IsEmpty(sqlTable.GetName()))
@@ -249,7 +249,7 @@ namespace GoogleSheets
                 {
                     // The mapping is keyed by the lower-cased table name as written in the query,
                     // so the visitors must look it up in lower case.
-                    mapping.Put(select.GetTableName().ToLower(), new TableInfo2(columns));
+                    mapping.Put(select.GetTableName().ToLower(), new ColumnSet(columns));
                 }
 
                 ResultMapBuilder columnsVisitor = new ResultMapBuilder(connection);
@@ -721,11 +721,11 @@ namespace GoogleSheets
                 {
                     ResultInfoReader pagedReader = connection.GetResultInfoReader();
                     IResultSet res;
-                    TableInfo2 resultsMetadata;
+                    ColumnSet resultsMetadata;
                     try
                     {
                         res = pagedReader.Execute("LastResultInfo");
-                        resultsMetadata = new TableInfo2(res.GetMetadata());
+                        resultsMetadata = new ColumnSet(res.GetMetadata());
                     }
                     catch (System.Exception)
                     {
@@ -934,7 +934,7 @@ namespace GoogleSheets
         /// <returns>An list of rows</returns>
         private ExpressionList<Item> GetColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
-            TableInfo2 columns = new TableInfo2();
+            ColumnSet columns = new ColumnSet();
             // Modes below 2 use the enhanced column listing, which includes pseudo columns. Modes
             // 2 and above use the plain column set, which mode 3 needs for IsKeyAt.
             if (options < 2)
@@ -952,7 +952,7 @@ namespace GoogleSheets
                 try
                 {
                     ColumnInfo[] infos = connection.GetColumns(catalogName, schemaName, tableName, cOpts);
-                    columns = new TableInfo2(infos);
+                    columns = new ColumnSet(infos);
                 }
                 catch (System.Exception e)
                 {
@@ -1127,8 +1127,8 @@ namespace GoogleSheets
         /// <returns>An list of rows</returns>
         private ExpressionList<Item> GetPrimaryKeys(String catalogName, String schemaName, String tableName)
         {
-            TableInfo2 columns = connection.GetColumnSet(catalogName, schemaName, tableName);
-            TableInfo2 keys = new TableInfo2();
+            ColumnSet columns = connection.GetColumnSet(catalogName, schemaName, tableName);
+            ColumnSet keys = new ColumnSet();
             ColumnInfo[] infos = columns.ToArray();
             for (int r = 0; r < infos.Length; r++)
             {
@@ -1343,10 +1343,10 @@ namespace GoogleSheets
             return r;
         }
 
-        private TableInfo2 Sys_Catalogs()
+        private ColumnSet Sys_Catalogs()
         {
             // Each Sys_* method builds its column list once under columnsLock. Later calls copy
-            // the cached list into a new TableInfo2.
+            // the cached list into a new ColumnSet.
             lock (columnsLock)
             {
                 if (catalogColumns == null)
@@ -1366,11 +1366,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(catalogColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(catalogColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Schemas()
+        private ColumnSet Sys_Schemas()
         {
             lock (columnsLock)
             {
@@ -1382,11 +1382,11 @@ namespace GoogleSheets
                     schemaColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(schemaColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(schemaColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_TablesViews()
+        private ColumnSet Sys_TablesViews()
         {
             lock (columnsLock)
             {
@@ -1421,11 +1421,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(tablesViewsColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tablesViewsColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Tables()
+        private ColumnSet Sys_Tables()
         {
             lock (columnsLock)
             {
@@ -1449,11 +1449,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(tableColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tableColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Views()
+        private ColumnSet Sys_Views()
         {
             lock (columnsLock)
             {
@@ -1477,11 +1477,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(viewColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(viewColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Information()
+        private ColumnSet Sys_Information()
         {
             lock (columnsLock)
             {
@@ -1501,11 +1501,11 @@ namespace GoogleSheets
                     informationColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(informationColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(informationColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_TableColumns()
+        private ColumnSet Sys_TableColumns()
         {
             lock (columnsLock)
             {
@@ -1516,11 +1516,11 @@ namespace GoogleSheets
                     AddColumnDefinitions(tableColumnColumns, "EvdeFen", "GoogleSheets", "sys_tablecolumns", customTableColumnColumns);
                 }
             }
-            TableInfo2 result = new TableInfo2(tableColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tableColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ViewColumns()
+        private ColumnSet Sys_ViewColumns()
         {
             lock (columnsLock)
             {
@@ -1531,7 +1531,7 @@ namespace GoogleSheets
                     AddColumnDefinitions(viewColumnColumns, "EvdeFen", "GoogleSheets", "sys_viewcolumns", customViewColumnColumns);
                 }
             }
-            TableInfo2 result = new TableInfo2(viewColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(viewColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
@@ -1575,7 +1575,7 @@ namespace GoogleSheets
             }
         }
 
-        private TableInfo2 Sys_Identity()
+        private ColumnSet Sys_Identity()
         {
             lock (columnsLock)
             {
@@ -1589,11 +1589,11 @@ namespace GoogleSheets
                     identityColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(identityColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(identityColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Indexes()
+        private ColumnSet Sys_Indexes()
         {
             lock (columnsLock)
             {
@@ -1613,11 +1613,11 @@ namespace GoogleSheets
                     indexColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(indexColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(indexColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Procedures()
+        private ColumnSet Sys_Procedures()
         {
             lock (columnsLock)
             {
@@ -1632,11 +1632,11 @@ namespace GoogleSheets
                     procedureColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(procedureColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(procedureColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ProcedureParameters()
+        private ColumnSet Sys_ProcedureParameters()
         {
             lock (columnsLock)
             {
@@ -1661,11 +1661,11 @@ namespace GoogleSheets
                     procedureParameterColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(procedureParameterColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(procedureParameterColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_KeyColumns()
+        private ColumnSet Sys_KeyColumns()
         {
             lock (columnsLock)
             {
@@ -1687,11 +1687,11 @@ namespace GoogleSheets
                     keyColumnColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(keyColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(keyColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ForeignKeys()
+        private ColumnSet Sys_ForeignKeys()
         {
             lock (columnsLock)
             {
@@ -1713,11 +1713,11 @@ namespace GoogleSheets
                     foreignKeyColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(foreignKeyColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(foreignKeyColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Connection_Properties()
+        private ColumnSet Sys_Connection_Properties()
         {
             lock (columnsLock)
             {
@@ -1737,11 +1737,11 @@ namespace GoogleSheets
                     connectionPropertyColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(connectionPropertyColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(connectionPropertyColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_SQLInfo()
+        private ColumnSet Sys_SQLInfo()
         {
             lock (columnsLock)
             {
@@ -1753,11 +1753,11 @@ namespace GoogleSheets
                     sqlInfoColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(sqlInfoColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(sqlInfoColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_QueryStats()
+        private ColumnSet Sys_QueryStats()
         {
             lock (columnsLock)
             {
@@ -1774,11 +1774,11 @@ namespace GoogleSheets
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(queryStatsColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(queryStatsColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_SyncStatus()
+        private ColumnSet Sys_SyncStatus()
         {
             lock (columnsLock)
             {
@@ -1798,11 +1798,11 @@ namespace GoogleSheets
                     syncStatusColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(syncStatusColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(syncStatusColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Options()
+        private ColumnSet Sys_Options()
         {
             lock (columnsLock)
             {
@@ -1814,7 +1814,7 @@ namespace GoogleSheets
                     optionColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(optionColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(optionColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 

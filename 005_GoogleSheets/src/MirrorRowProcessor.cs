@@ -22,7 +22,7 @@ namespace GoogleSheets
 			this.mapped = false;
 		}
 
-        private TableInfo2 columns = new TableInfo2();
+        private ColumnSet columns = new ColumnSet();
 
 		public override void ProcessRow(Item a)
 		{

@@ -9,7 +9,7 @@ namespace GoogleSheets {
 	/// </summary>
 	internal abstract class QueryEvaluatorBase :QueryVisitorBase{
 		protected internal SheetsQueryBuilder queryBuilder;
-		protected internal TableInfo2 currentTable;
+		protected internal ColumnSet currentTable;
 		protected internal Exception pendingException;
 		public abstract void InitializeTable();
 		// Summary:

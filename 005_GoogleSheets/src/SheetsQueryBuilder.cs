@@ -16,7 +16,7 @@ namespace GoogleSheets
     protected internal EvdeFen.Sql.SqlStatement Statement;
     protected internal EvdeFen.Sql.StatementType Kind;
 
-    protected internal TableInfo2 Schema; //Columns associated with the file that we are working with directly.
+    protected internal ColumnSet Schema; //Columns associated with the file that we are working with directly.
     protected internal string TableName;
     protected internal string Query;
     protected internal string Alias;
@@ -319,7 +319,7 @@ namespace GoogleSheets
     }
 
     //Special Circumstances
-    public virtual bool TryCustomOperator(EvdeFen.Sql.SqlCriteria criteria, ComparisonOperand left, ComparisonOperand right, TableInfo2 schema, EvdeFen.Sql.ComparisonType comparison, string infoKey, string customOperator)
+    public virtual bool TryCustomOperator(EvdeFen.Sql.SqlCriteria criteria, ComparisonOperand left, ComparisonOperand right, ColumnSet schema, EvdeFen.Sql.ComparisonType comparison, string infoKey, string customOperator)
     {
       bool supported = false;
       return supported;
@@ -404,7 +404,7 @@ namespace GoogleSheets
       Statement = statement;
     }
 
-    public void SetSchema(TableInfo2 schema)
+    public void SetSchema(ColumnSet schema)
     {
       Schema = schema;
     }

@@ -7,7 +7,7 @@ namespace GoogleSheets
   {
     #region Members
 
-    protected internal TableInfo2 Schema;
+    protected internal ColumnSet Schema;
     protected internal SheetsQueryBuilder QueryBuilder;
     protected internal Exception PendingError;
 

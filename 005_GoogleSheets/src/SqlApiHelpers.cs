@@ -1066,7 +1066,7 @@ namespace GoogleSheets
 		/// Select columns whose names appear in the given column set are removed. If nothing is
 		/// removed, or the query selects "*", the same query object is returned unchanged.
 		/// </summary>
-		public static SQLQuery ExcludeDuplicateColumns(SQLQuery query, TableInfo2 columns)
+		public static SQLQuery ExcludeDuplicateColumns(SQLQuery query, ColumnSet columns)
 		{
 			bool flag = columns != null;
 			SQLQuery result;
@@ -1226,24 +1226,24 @@ namespace GoogleSheets
 			}
 			return array;
 		}
-		public static TableInfo2 GetColumnSet(IRequestContext context, string table)
+		public static ColumnSet GetColumnSet(IRequestContext context, string table)
 		{
-			TableInfo2 result = SqlApiHelpers.GetColumnSetFromContext(context, null, null, table);
+			ColumnSet result = SqlApiHelpers.GetColumnSetFromContext(context, null, null, table);
 			return result;
 		}
-		public static TableInfo2 GetColumnSetFromContext(IRequestContext context, string catalog, string schema, string table)
+		public static ColumnSet GetColumnSetFromContext(IRequestContext context, string catalog, string schema, string table)
 		{
-			TableInfo2 result = SqlApiHelpers.CreateColumnSet((ConnectionHandle)context.Hb("connection"), catalog, schema, table);
+			ColumnSet result = SqlApiHelpers.CreateColumnSet((ConnectionHandle)context.Hb("connection"), catalog, schema, table);
 			return result;
 		}
-		public static TableInfo2 GetColumnSetForConnection(IDataConnection connection, string table)
+		public static ColumnSet GetColumnSetForConnection(IDataConnection connection, string table)
 		{
-			TableInfo2 result = SqlApiHelpers.CreateColumnSet(connection, null, null, table);
+			ColumnSet result = SqlApiHelpers.CreateColumnSet(connection, null, null, table);
 			return result;
 		}
-		public static TableInfo2 CreateColumnSet(IDataConnection connection, string catalog, string schema, string table)
+		public static ColumnSet CreateColumnSet(IDataConnection connection, string catalog, string schema, string table)
 		{
-			TableInfo2 result = new TableInfo2(SqlApiHelpers.GetColumnInfos(connection, catalog, schema, table));
+			ColumnSet result = new ColumnSet(SqlApiHelpers.GetColumnInfos(connection, catalog, schema, table));
 			return result;
 		}
 		public static TableInfo GetTableInfo(IRequestContext context, string table, bool includeViews)
@@ -1325,7 +1325,7 @@ namespace GoogleSheets
 			}
 			return result;
 		}
-		public static ColumnInfo FindColumnInfo(string columnName, TableInfo2 columns)
+		public static ColumnInfo FindColumnInfo(string columnName, ColumnSet columns)
 		{
 			ColumnInfo columnInfo = null;
 			ColumnInfo result;
@@ -1352,7 +1352,7 @@ namespace GoogleSheets
 			result = columnInfo;
 			return result;
 		}
-		public static FilterBuilder ApplyColumnInfo(SqlGeneralColumn column, FilterBuilder filter, TableInfo2 columns, string extraInfoName)
+		public static FilterBuilder ApplyColumnInfo(SqlGeneralColumn column, FilterBuilder filter, ColumnSet columns, string extraInfoName)
 		{
 			filter.fM(OperandFlag.Column);
 			ColumnInfo columnInfo = SqlApiHelpers.FindColumnInfo(column.GetColumnName(), columns);
@@ -1464,7 +1464,7 @@ namespace GoogleSheets
 		/// against column. The result is true only when both filters were given an operand type.
 		/// Any other shape leaves them unset and returns false.
 		/// </summary>
-		public static bool ApplyCriteria(SqlCriteria criteria, FilterBuilder columnFilter, FilterBuilder valueFilter, TableInfo2 columns, ComparisonType comparison, string extraInfoName)
+		public static bool ApplyCriteria(SqlCriteria criteria, FilterBuilder columnFilter, FilterBuilder valueFilter, ColumnSet columns, ComparisonType comparison, string extraInfoName)
 		{
 			bool flag = criteria.GetLeft() is SqlGeneralColumn && criteria.GetRight() is SqlValueExpression;
 			if (flag)
@@ -2141,11 +2141,11 @@ namespace GoogleSheets
 				context.aM(new ConnectionIdEvent(), request);
 			}
 		}
-		public static void MapColumnAliases(JsonObjectMap columnIndexes, TableInfo2 columns, string extraInfoName)
+		public static void MapColumnAliases(JsonObjectMap columnIndexes, ColumnSet columns, string extraInfoName)
 		{
 			SqlApiHelpers.MapColumnNames(columnIndexes, columns, extraInfoName, true);
 		}
-		public static void MapColumnNames(JsonObjectMap columnIndexes, TableInfo2 columns, string extraInfoName, bool lowerCase)
+		public static void MapColumnNames(JsonObjectMap columnIndexes, ColumnSet columns, string extraInfoName, bool lowerCase)
 		{
 			KeyIndexMap<string, int> pending = new KeyIndexMap<string, int>();
 			ExpressionList<int> usedIndexes = new ExpressionList<int>();
@@ -2194,7 +2194,7 @@ namespace GoogleSheets
 				columnIndexes.p(text2, num2);
 			}
 		}
-		public static void MapResultColumns(JsonObjectMap columnIndexes, TableInfo2 columns, Item input, JsonObjectMap values, string extraInfoName)
+		public static void MapResultColumns(JsonObjectMap columnIndexes, ColumnSet columns, Item input, JsonObjectMap values, string extraInfoName)
 		{
 			// New columns get indexes after the existing ones. For example, with 3 existing keys
 			// the first added column gets index 3.

@@ -24,7 +24,7 @@ namespace GoogleSheets
             return flag;
         }
 
-        protected internal TableInfo2 tableInfo;
+        protected internal ColumnSet tableInfo;
 
         protected internal string tableName;
 

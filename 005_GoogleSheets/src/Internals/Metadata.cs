@@ -148,10 +148,10 @@ namespace GoogleSheets {
 	/// for an unknown name, IndexOf, C), added to (B, Add), counted (A, Count), tested for none (y),
 	/// narrowed to the columns whose SchemaName, TableName or ColumnName fits a pattern (ApplyFilter).
 	/// </summary>
-	internal class TableInfo2 : ColumnSetFilter {
-		public TableInfo2() { }
+	internal class ColumnSet : ColumnSetFilter {
+		public ColumnSet() { }
 
-		public TableInfo2(ColumnInfo[] infos) {
+		public ColumnSet(ColumnInfo[] infos) {
 			if (infos != null) columns.AddRange(infos);
 		}
 

@@ -62,7 +62,7 @@ namespace GoogleSheets {
 		public IndexInfoList GetIndexes(string catalog, string schema, string table) { return new IndexInfoList(GetDataAccess().GetIndexes(catalog, schema, table)); }
 		public ProcedureInfoList GetProcedures(string catalog, string schema, string procedure, bool skipReset) { return new ProcedureInfoList(GetProcedures(catalog, schema, procedure)); }
 		public ColumnInfo[] GetColumns(string catalog, string schema, string table, ColumnQueryOptions options) { return GetColumns(catalog, schema, table); }
-		public TableInfo2 GetColumnSet(string catalog, string schema, string table) { return new TableInfo2(GetColumns(catalog, schema, table)); }
+		public ColumnSet GetColumnSet(string catalog, string schema, string table) { return new ColumnSet(GetColumns(catalog, schema, table)); }
 
 		/// <summary>The foreign keys of a table (kind 1 imported, 2 exported), where the data access knows relations.</summary>
 		public ForeignKeyInfo[] GetForeignKeys(string catalog, string schema, string table, int kind) {
@@ -163,15 +163,15 @@ namespace GoogleSheets {
 	/// </summary>
 	internal sealed class ResultMapBuilder {
 		private readonly IDataConnection connection;
-		private KeyIndexMap<string, TableInfo2> tables = new KeyIndexMap<string, TableInfo2>();
+		private KeyIndexMap<string, ColumnSet> tables = new KeyIndexMap<string, ColumnSet>();
 
 		public ResultMapBuilder(IDataConnection connection) { this.connection = connection; }
 
-		public void FindColumns(SqlParser query, KeyIndexMap<string, TableInfo2> mapping) { tables = mapping; }
+		public void FindColumns(SqlParser query, KeyIndexMap<string, ColumnSet> mapping) { tables = mapping; }
 
 		public ColumnInfo R(string table, string column) {
-			TableInfo2 columns = table == null ? null : tables.m(table.ToLower());
-			if (columns == null) foreach (TableInfo2 c in tables.Values) { columns = c; break; }
+			ColumnSet columns = table == null ? null : tables.m(table.ToLower());
+			if (columns == null) foreach (ColumnSet c in tables.Values) { columns = c; break; }
 			return columns == null ? null : columns.R(column);
 		}
 	}
@@ -181,7 +181,7 @@ namespace GoogleSheets {
 		private readonly ResultMapBuilder columns;
 		private readonly string table;
 
-		public ColumnRewriteVisitor(IDataConnection connection, ResultMapBuilder columns, string catalog, string schema, string table, KeyIndexMap<string, TableInfo2> mapping) {
+		public ColumnRewriteVisitor(IDataConnection connection, ResultMapBuilder columns, string catalog, string schema, string table, KeyIndexMap<string, ColumnSet> mapping) {
 			this.columns = columns;
 			this.table = table;
 		}
@@ -203,7 +203,7 @@ namespace GoogleSheets {
 			: base(Choose(select, host), new List<Item>(rows)) { }
 
 		private static ColumnInfo[] Choose(SqlQueryStatement select, IConnectionHost host) {
-			TableInfo2 all = new TableInfo2(host.GetColumns(null, null, select.GetTableName()));
+			ColumnSet all = new ColumnSet(host.GetColumns(null, null, select.GetTableName()));
 			bool every = select.GetColumns() == null || select.GetColumns().Size() == 0;
 			if (!every) foreach (SqlColumn c in select.GetColumns()) if (c is SqlWildcardColumn) every = true;
 			if (every) return all.ToArray();
@@ -307,7 +307,7 @@ namespace GoogleSheets {
 		public string GetStatus() { return null; }
 	}
 
-	/// <summary>A metadata list whose items are narrowed by a name pattern (ApplyFilter, LIKE as in TableInfo2).</summary>
+	/// <summary>A metadata list whose items are narrowed by a name pattern (ApplyFilter, LIKE as in ColumnSet).</summary>
 	internal abstract class MetadataList<T> {
 		protected readonly List<T> items = new List<T>();
 

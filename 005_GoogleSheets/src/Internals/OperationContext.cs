@@ -15,7 +15,7 @@ namespace GoogleSheets {
 		protected internal IRequestContext P;
 		protected internal ConnectionHandle u;
 		protected internal Item dbf;
-		protected internal TableInfo2 dbg = new TableInfo2();
+		protected internal ColumnSet dbg = new ColumnSet();
 		protected internal string dbh;
 		protected internal SheetsConnectorSetup dbi;
 		protected internal IApiMethod L;
