@@ -14,20 +14,20 @@ namespace GoogleSheets
             this.syncRoot = owner.dny;
         }
 
-        internal void QueueCompletion(ApiException2 exception)
+        internal void QueueCompletion(ComponentException exception)
         {
             this.pendingAction = 4;
             this.error = exception;
         }
 
-        internal void QueueNamedAction(string actionName, ApiException2 exception)
+        internal void QueueNamedAction(string actionName, ComponentException exception)
         {
             this.pendingAction = 7;
             this.name = actionName;
             this.error = exception;
         }
 
-        internal void QueueFinalization(ApiException2 exception)
+        internal void QueueFinalization(ComponentException exception)
         {
             this.pendingAction = 5;
             this.error = exception;
@@ -52,7 +52,7 @@ namespace GoogleSheets
         /// <summary>
         /// A reset clears the two arguments used by action 6. No method shown here queues action 6.
         /// </summary>
-        internal void QueueReset(ApiException2 exception)
+        internal void QueueReset(ComponentException exception)
         {
             this.pendingAction = 8;
             this.error = exception;
@@ -119,7 +119,7 @@ namespace GoogleSheets
         private ProtocolHandler handler;
         private object syncRoot;
         private int pendingAction;
-        private ApiException2 error;
+        private ComponentException error;
         private string name;
         private object firstArgument;
         private object secondArgument;

@@ -232,7 +232,7 @@ namespace GoogleSheets {
     public void SetListResourcesMode(int aa) {
       bool ab = aa >= 0 && !(aa > 2);
       if (!ab) {
-        throw new ApiException2(202, "ListResourcesMode must be set to 0, 1, or 2.");
+        throw new ComponentException(202, "ListResourcesMode must be set to 0, 1, or 2.");
       }
       listResourcesMode = aa;
     }
@@ -267,7 +267,7 @@ namespace GoogleSheets {
     public void SetMaxPermissionResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 100);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxPermissionResults are -1 and 1-100 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxPermissionResults are -1 and 1-100 (inclusive).");
       }
       maxPermissionResults = aa;
     }
@@ -280,7 +280,7 @@ namespace GoogleSheets {
     public void SetMaxResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 1000);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxResults are -1 and 1-1000 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxResults are -1 and 1-1000 (inclusive).");
       }
       maxResults = aa;
     }
@@ -293,7 +293,7 @@ namespace GoogleSheets {
     public void SetMaxTeamDriveResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 100);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxTeamDriveResults are -1 and 1-100 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxTeamDriveResults are -1 and 1-100 (inclusive).");
       }
       maxTeamDriveResults = aa;
     }
@@ -490,7 +490,7 @@ namespace GoogleSheets {
                       ab = aa.K();
                       ag = ab >= 0 && ab < resourceItems.g();
                       if (!ag) {
-                        throw new ApiException2(629, "Invalid index.");
+                        throw new ComponentException(629, "Invalid index.");
                       }
                       return ((FileResource)(resourceItems.p(ab))).C();
                     }
@@ -552,7 +552,7 @@ namespace GoogleSheets {
                                   ab = aa.K();
                                   ag = ab >= 0 && ab < resourceItems.g();
                                   if (!ag) {
-                                    throw new ApiException2(629, "Invalid index.");
+                                    throw new ComponentException(629, "Invalid index.");
                                   }
                                   ac = new StringHolder();
                                   GetNormalizedFileName(((FileResource)(resourceItems.p(ab))), ac);
@@ -562,7 +562,7 @@ namespace GoogleSheets {
                                 if (!ag) {
                                   ag = lX();
                                   if (!ag) {
-                                    throw new ApiException2(631, "You must set TransferredRequest to On first.");
+                                    throw new ComponentException(631, "You must set TransferredRequest to On first.");
                                   }
                                   ag = !aa.O();
                                   if (!ag) {
@@ -574,7 +574,7 @@ namespace GoogleSheets {
                                   if (!ag) {
                                     ag = lX();
                                     if (!ag) {
-                                      throw new ApiException2(631, "You must set TransferredRequest to On first.");
+                                      throw new ComponentException(631, "You must set TransferredRequest to On first.");
                                     }
                                     ag = !aa.O();
                                     if (!ag) {
@@ -827,7 +827,7 @@ namespace GoogleSheets {
       StringHolder ad, ae, af, ag;
       bool ah = !(ac.EC() == 1);
       if (!ah) {
-        throw new ApiException2(636, "The specified resource is a folder and cannot be downloaded.");
+        throw new ComponentException(636, "The specified resource is a folder and cannot be downloaded.");
       }
       ad = new StringHolder();
       ae = new StringHolder();
@@ -901,7 +901,7 @@ namespace GoogleSheets {
       int ad;
       bool ae = !(ab.C() == 0);
       if (!ae) {
-        throw new ApiException2(202, "Must supply at least one folder Id when calling this method.");
+        throw new ComponentException(202, "Must supply at least one folder Id when calling this method.");
       }
       ac = new StringHolder();
       ad = 0;
@@ -1034,8 +1034,8 @@ namespace GoogleSheets {
           ae.K("The following error occurred while processing the Permission item at index ");
           ae.E(ab);
           ae.j(": ");
-          ae.j(ApiException2.A(ad));
-          throw new ApiException2(ApiException2.p(ad), ae.W());
+          ae.j(ComponentException.A(ad));
+          throw new ComponentException(ComponentException.p(ad), ae.W());
         }
         ab++;
       }
@@ -1054,7 +1054,7 @@ namespace GoogleSheets {
         ac.K("Could not find an item in the Resource");
         ac.j("s collection property");
         ac.j(" with the specified resource Id.");
-        throw new ApiException2(627, ac.W());
+        throw new ComponentException(627, ac.W());
       }
       UploadResource("", "", ab, true);
     }
@@ -1209,7 +1209,7 @@ namespace GoogleSheets {
           }
           else {
             if (downloadStream != null) {
-              throw new ApiException2(642, "Resuming a download of an encrypted file to a stream is not supported.");
+              throw new ComponentException(642, "Resuming a download of an encrypted file to a stream is not supported.");
             }
             if (downloadTempFile.s() > 0) {
               B(true);
@@ -1245,7 +1245,7 @@ namespace GoogleSheets {
           }
           catch (System.Exception) {
             ClearRequestState();
-            throw new ApiException2(2801, "Error during decryption.");
+            throw new ComponentException(2801, "Error during decryption.");
           }
         }
         this.ClearRequestState();
@@ -1473,11 +1473,11 @@ namespace GoogleSheets {
       StringHolder ab, ac;
       bool ad = listResourcesScope < 2 || includeTeamDriveItems;
       if (!ad) {
-        throw new ApiException2(202, "IncludeTeamDriveItems must be True when ListResourcesScope is set to 2 or 3.");
+        throw new ComponentException(202, "IncludeTeamDriveItems must be True when ListResourcesScope is set to 2 or 3.");
       }
       ad = listResourcesScope != 2 || teamDriveId.s() != 0;
       if (!ad) {
-        throw new ApiException2(202, "TeamDrive must be set to a valid team drive Id when ListResourcesScope is set to 2.");
+        throw new ComponentException(202, "TeamDrive must be set to a valid team drive Id when ListResourcesScope is set to 2.");
       }
       ab = new StringHolder();
       ac = new StringHolder();
@@ -2013,7 +2013,7 @@ namespace GoogleSheets {
                           aa.K("application/zip");
                         }
                         else {
-                          throw new ApiException2(202, "Invalid value set for DocsExportFormat setting.");
+                          throw new ComponentException(202, "Invalid value set for DocsExportFormat setting.");
                         }
                       }
                     }
@@ -2058,7 +2058,7 @@ namespace GoogleSheets {
                     aa.K("");
                   }
                   else {
-                    throw new ApiException2(202, "Invalid value set for DrawingsExportFormat setting.");
+                    throw new ComponentException(202, "Invalid value set for DrawingsExportFormat setting.");
                   }
                 }
               }
@@ -2121,7 +2121,7 @@ namespace GoogleSheets {
                               aa.K("application/zip");
                             }
                             else {
-                              throw new ApiException2(202, "Invalid value set for SheetsExportFormat setting.");
+                              throw new ComponentException(202, "Invalid value set for SheetsExportFormat setting.");
                             }
                           }
                         }
@@ -2164,7 +2164,7 @@ namespace GoogleSheets {
                             aa.K("text/plain");
                           }
                           else {
-                            throw new ApiException2(202, "Invalid value set for SlidesExportFormat setting.");
+                            throw new ComponentException(202, "Invalid value set for SlidesExportFormat setting.");
                           }
                         }
                       }
@@ -2221,7 +2221,7 @@ namespace GoogleSheets {
                 ag = ap;
               }
             }
-            throw new ApiException2(638, "Cannot open file \"" + i + "\" for reading.");
+            throw new ComponentException(638, "Cannot open file \"" + i + "\" for reading.");
           }
         }
         else {
@@ -2232,7 +2232,7 @@ namespace GoogleSheets {
             }
             catch (System.Exception ar) {
               af = ar;
-              throw new ApiException2(651, "Could not seek upload stream to StartByte.");
+              throw new ComponentException(651, "Could not seek upload stream to StartByte.");
             }
           }
         }
@@ -2242,7 +2242,7 @@ namespace GoogleSheets {
           try {
             this.UploadChunk(uploadStream != null ? uploadStream : ad, aa, ab, ac);
           }
-          catch (ApiException2) {
+          catch (ComponentException) {
             al = uploadStream != null || localFilePath.u() <= 0 && A(ac) <= 0 || ad == null;
             if (!al) {
               try {
@@ -2271,7 +2271,7 @@ namespace GoogleSheets {
                 ag = bd;
               }
             }
-            throw new ApiException2(640, "Upload was aborted by user.");
+            throw new ComponentException(640, "Upload was aborted by user.");
           }
         }
         startByte = 0;
@@ -2283,7 +2283,7 @@ namespace GoogleSheets {
             uploadStream.Close();
           }
           catch (System.Exception aj) {
-            throw new ApiException2(651, "Error when closing stream: " + ApiException2.A(aj));
+            throw new ComponentException(651, "Error when closing stream: " + ComponentException.A(aj));
           }
         }
         al = uploadStream != null || localFilePath.u() <= 0 && A(ac) <= 0 || ad == null;
@@ -2292,7 +2292,7 @@ namespace GoogleSheets {
             ad.Close();
           }
           catch (System.IO.IOException ak) {
-            throw new ApiException2(638, "Error when closing file: " + ApiException2.A(ak));
+            throw new ComponentException(638, "Error when closing file: " + ComponentException.A(ak));
           }
         }
       }
@@ -2315,10 +2315,10 @@ namespace GoogleSheets {
           catch (System.IO.IOException aj) {
             al = !(uploadStream != null);
             if (!al) {
-              throw new ApiException2(651, "Error when reading stream: " + ApiException2.A(aj));
+              throw new ComponentException(651, "Error when reading stream: " + ComponentException.A(aj));
             }
             else {
-              throw new ApiException2(639, "Error when reading file: " + ApiException2.A(aj));
+              throw new ComponentException(639, "Error when reading file: " + ComponentException.A(aj));
             }
           }
           ae.n(ah, ai);
@@ -2334,7 +2334,7 @@ namespace GoogleSheets {
         SendData(uploadSessionUrl.W(), 5, ae.W(), ae.d(), true);
         startByte = ab;
       }
-      catch (ApiException2) {
+      catch (ComponentException) {
         absoluteUrl = false;
         al = this.ReadResumeOffset() <= 0;
         if (!al) {
@@ -2452,7 +2452,7 @@ namespace GoogleSheets {
       try {
         j.L();
       }
-      catch (ApiException2) {
+      catch (ComponentException) {
         ab.u(ApiClientBase.Y);
       }
       ab.u(j.v());
@@ -2516,7 +2516,7 @@ namespace GoogleSheets {
                           k = new TwofishDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
                         }
                         else {
-                          throw new ApiException2(2801, "Error when get decryptor.");
+                          throw new ComponentException(2801, "Error when get decryptor.");
                         }
                       }
                     }
@@ -2615,7 +2615,7 @@ namespace GoogleSheets {
           ab.u(ad);
         }
         catch (System.Exception) {
-          throw new ApiException2(2801, "Error when get key and iv.");
+          throw new ComponentException(2801, "Error when get key and iv.");
         }
       }
     }
@@ -2636,7 +2636,7 @@ namespace GoogleSheets {
         i = new LocalFile(this.GetLocalFilePath());
         ab = i.O();
         if (!ab) {
-          throw new ApiException2(638, "Cannot open file \"" + this.GetLocalFilePath() + "\" for reading.");
+          throw new ComponentException(638, "Cannot open file \"" + this.GetLocalFilePath() + "\" for reading.");
         }
       }
     }
@@ -2644,7 +2644,7 @@ namespace GoogleSheets {
     private void CheckOverwrite() {
       bool aa = overwrite || !new LocalFile(this.GetLocalFilePath()).O();
       if (!aa) {
-        throw new ApiException2(610, "LocalFile exists and Overwrite is set to False.");
+        throw new ComponentException(610, "LocalFile exists and Overwrite is set to False.");
       }
     }
 
@@ -2801,7 +2801,7 @@ namespace GoogleSheets {
           if (!ab) {
             ab = !(startByte > 0);
             if (!ab) {
-              throw new ApiException2(643, "DownloadTempFile must be specified when resuming download of an encrypted file.");
+              throw new ComponentException(643, "DownloadTempFile must be specified when resuming download of an encrypted file.");
             }
             this.CreateTempFile(downloadTempFile);
           }
@@ -2970,7 +2970,7 @@ namespace GoogleSheets {
     }
 
     private void ExecuteRequest(int aa, bool ab) {
-      ApiException2 ac = null;
+      ComponentException ac = null;
       StringHolder ae;
       bool af;
       try {
@@ -2982,7 +2982,7 @@ namespace GoogleSheets {
           }
           this.Ek(aa);
         }
-        catch (ApiException2 ad) {
+        catch (ComponentException ad) {
           ac = ad;
         }
       }
@@ -3040,8 +3040,8 @@ namespace GoogleSheets {
         responseReader.SetOutputName(aa.W());
         responseReader.Process();
       }
-      catch (ApiException2) {
-        throw new ApiException2(605, aa.W());
+      catch (ComponentException) {
+        throw new ComponentException(605, aa.W());
       }
       try {
         responseReader.SetEngineText("/json/error/message");
@@ -3052,10 +3052,10 @@ namespace GoogleSheets {
       }
       bool ae = !(ab.NE("Invalid Credentials") || ab.NE("Login Required"));
       if (!ae) {
-        throw new ApiException2(602, ab.W());
+        throw new ComponentException(602, ab.W());
       }
       else {
-        throw new ApiException2(605, ab.W());
+        throw new ComponentException(605, ab.W());
       }
     }
 
@@ -3199,14 +3199,14 @@ namespace GoogleSheets {
     private void RequireValue(string aa, string ab) {
       bool ac = (aa == null || A(aa) == 0);
        if (ac) {
-         throw new ApiException2(202, ab);
+         throw new ComponentException(202, ab);
        }
     }
 
     private void AppendRawRequest(StringHolder aa) {
       bool ad = lX();
       if (!ad) {
-        throw new ApiException2(631, "You must set TransferredRequest to On first.");
+        throw new ComponentException(631, "You must set TransferredRequest to On first.");
       }
       aa.j((base.J != null ? TextCodec.Ro(base.J) : "") + TextCodec.Ro(dsy.E()));
     }
@@ -3214,7 +3214,7 @@ namespace GoogleSheets {
     private void AppendRawResponse(StringHolder aa) {
       bool ab = lX();
       if (!ab) {
-        throw new ApiException2(631, "You must set TransferredRequest to On first.");
+        throw new ComponentException(631, "You must set TransferredRequest to On first.");
       }
       aa.j(cQ() + "\r\n" + cr() + "\r\n" + TextCodec.RA(cg()));
     }

@@ -20,13 +20,13 @@ namespace GoogleSheets
             this.engine = new ParserEngine(this, dny);
             ((ApiClientBase)this).U.u("UTF-8");
 
-            // Reset can throw an ApiException2 during construction. It is ignored so that the
+            // Reset can throw an ComponentException during construction. It is ignored so that the
             // object can still be created.
             try
             {
                 this.Reset();
             }
-            catch (ApiException2)
+            catch (ComponentException)
             {
             }
         }
@@ -96,7 +96,7 @@ namespace GoogleSheets
             bool supported = TextCodec.RV(value);
             if (!supported)
             {
-                throw new ApiException2(702, "Not yet implemented.");
+                throw new ComponentException(702, "Not yet implemented.");
             }
         }
 
@@ -145,7 +145,7 @@ namespace GoogleSheets
             bool supported = TextCodec.RV(value);
             if (!supported)
             {
-                throw new ApiException2(702, "Not yet implemented.");
+                throw new ComponentException(702, "Not yet implemented.");
             }
         }
 
@@ -191,7 +191,7 @@ namespace GoogleSheets
             bool check = this.engine.n() == 0 || !this.IsComplete();
             if (!check)
             {
-                throw new ApiException2(202, "When InputFormat is not SINGLE(0), BuildDOM should be set to false.");
+                throw new ComponentException(202, "When InputFormat is not SINGLE(0), BuildDOM should be set to false.");
             }
 
             check = this.inputStream == null && !(((ApiClientBase)this).A(this.inputPath) > 0);
@@ -226,7 +226,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ApiException2(305, "Can't read file \"" + this.inputPath + "\": " + ApiException2.A(ex));
+                    throw new ComponentException(305, "Can't read file \"" + this.inputPath + "\": " + ComponentException.A(ex));
                 }
                 finally
                 {
@@ -261,7 +261,7 @@ namespace GoogleSheets
                 if (check)
                 {
                     this.engine.Fb(this.queryExpression);
-                    throw new ApiException2(0, this.engine.qJ());
+                    throw new ComponentException(0, this.engine.qJ());
                 }
             }
         }
@@ -775,7 +775,7 @@ namespace GoogleSheets
                 case 7:
                     if (!text.Equals("true") && !text.Equals("false"))
                     {
-                        throw new ApiException2(10232, "Bool values must be either 'true' or 'false'.");
+                        throw new ComponentException(10232, "Bool values must be either 'true' or 'false'.");
                     }
                     break;
                 case 8:
@@ -859,7 +859,7 @@ namespace GoogleSheets
                         bool allowed = kind != 1 && kind != 3 && kind != 4;
                         if (!allowed)
                         {
-                            throw new ApiException2(10232, "Invalid Action: EndObject, EndArray and Property operations are not permitted in the current state.");
+                            throw new ComponentException(10232, "Invalid Action: EndObject, EndArray and Property operations are not permitted in the current state.");
                         }
                     }
                     break;
@@ -870,7 +870,7 @@ namespace GoogleSheets
                         bool allowed = kind == 4 || kind == 1;
                         if (!allowed)
                         {
-                            throw new ApiException2(10232, "Invalid Action: Only properties may be written in the current state.");
+                            throw new ComponentException(10232, "Invalid Action: Only properties may be written in the current state.");
                         }
                     }
                     break;
@@ -879,7 +879,7 @@ namespace GoogleSheets
                         bool allowed = kind != 1 && kind != 3 && kind != 4;
                         if (!allowed)
                         {
-                            throw new ApiException2(10232, "Invalid Action: EndObject, EndArray and Property operations are not allowed in the current state.");
+                            throw new ComponentException(10232, "Invalid Action: EndObject, EndArray and Property operations are not allowed in the current state.");
                         }
                     }
                     break;
@@ -888,12 +888,12 @@ namespace GoogleSheets
                         bool allowed = kind != 1 && kind != 4;
                         if (!allowed)
                         {
-                            throw new ApiException2(10232, "Invalid Action: EndObject and Property operations are not allowed in the current state.");
+                            throw new ComponentException(10232, "Invalid Action: EndObject and Property operations are not allowed in the current state.");
                         }
                     }
                     break;
                 case 4:
-                    throw new ApiException2(10232, "Invalid Action: Data cannot be written in the current state.");
+                    throw new ComponentException(10232, "Invalid Action: Data cannot be written in the current state.");
             }
         }
 
@@ -918,7 +918,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ApiException2(305, "Cannot write file \"" + this.outputPath + "\": " + ApiException2.A(ex));
+                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.A(ex));
                 }
             }
             else
@@ -940,7 +940,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ApiException2(305, "Cannot write file \"" + this.outputPath + "\": " + ApiException2.A(ex));
+                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.A(ex));
                 }
             }
             else

@@ -133,7 +133,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(108, "Key size is not valid for this algorithm.");
+				throw new ComponentException(108, "Key size is not valid for this algorithm.");
 			}
 		}
 		public void SetKeySizeChecked(int value)
@@ -144,7 +144,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(108, "Key size is not valid for this algorithm.");
+				throw new ComponentException(108, "Key size is not valid for this algorithm.");
 			}
 		}
 		public void SetInputData(byte[] value)
@@ -231,7 +231,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(101, ex.Message);
+				throw new ComponentException(101, ex.Message);
 			}
 		}
 		public int GetVariant()
@@ -631,7 +631,7 @@ namespace GoogleSheets
 					}
 					else
 					{
-						throw new ApiException2(101, "Unsupported algorithm");
+						throw new ComponentException(101, "Unsupported algorithm");
 					}
 					break;
 				}
@@ -639,12 +639,12 @@ namespace GoogleSheets
 					Algorithm = AlgorithmHelper.O("Rijndael");
 					break;
 				default:
-					throw new ApiException2(101, "Unsupported algorithm");
+					throw new ComponentException(101, "Unsupported algorithm");
 				}
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(101, ex.Message);
+				throw new ComponentException(101, ex.Message);
 			}
 		}
 		protected internal virtual void ApplyVariantOptions(bool encrypting)
@@ -658,7 +658,7 @@ namespace GoogleSheets
 					flag = (GetBlockSize() <= 2048 || (GetPaddingMode() != 0 && GetPaddingMode() != 3 && !(GetPaddingMode() == 4)));
 					if (!flag)
 					{
-						throw new ApiException2(119, "Invalid PaddingMode.");
+						throw new ComponentException(119, "Invalid PaddingMode.");
 					}
 				}
 				SetTeaRounds(teaRounds);
@@ -676,7 +676,7 @@ namespace GoogleSheets
 			bool flag = outputStream != null || outputFile.s() <= 0 || overwrite || !BufferUtil.O(outputFile.W());
 			if (!flag)
 			{
-				throw new ApiException2(111, "OutputFile already exists and Overwrite is False.");
+				throw new ComponentException(111, "OutputFile already exists and Overwrite is False.");
 			}
 			closeInput = (closeOutput = false);
 			fromFile = false;
@@ -694,7 +694,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ApiException2(305, "An I/O exception has occurred: " + ApiException2.A(ex));
+						throw new ComponentException(305, "An I/O exception has occurred: " + ComponentException.A(ex));
 					}
 				}
 				else
@@ -735,7 +735,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ApiException2(306, "An I/O exception has occurred: " + ApiException2.A(ex));
+						throw new ComponentException(306, "An I/O exception has occurred: " + ComponentException.A(ex));
 					}
 				}
 				else
@@ -774,7 +774,7 @@ namespace GoogleSheets
 			}
 			catch (IOException)
 			{
-				throw new ApiException2(304, "Error writing data.");
+				throw new ComponentException(304, "Error writing data.");
 			}
 		}
 		private void PrepareTransform(bool encrypting)
@@ -887,13 +887,13 @@ namespace GoogleSheets
 				flag = gcm && encrypting && activeIv.g(Iv.I(), Iv.s()) && lastKey.g(key.I(), key.s());
 				if (flag)
 				{
-					throw new ApiException2(129, "Cannot reuse IV for AES GCM encryption.");
+					throw new ComponentException(129, "Cannot reuse IV for AES GCM encryption.");
 				}
 
 				flag = key.s() > 0;
 				if (!flag)
 				{
-					throw new ApiException2(102, "No Key specified.");
+					throw new ComponentException(102, "No Key specified.");
 				}
 				AlgorithmHelper.y(Algorithm, key.I());
 				activeIv.Nh(Iv);
@@ -906,7 +906,7 @@ namespace GoogleSheets
 						flag = encrypting;
 						if (!flag)
 						{
-							throw new ApiException2(103, "IV must be specified.");
+							throw new ComponentException(103, "IV must be specified.");
 						}
 
 						BufferUtil.B(activeIv, ivSize);
@@ -923,7 +923,7 @@ namespace GoogleSheets
 						flag = ((IAeadCipher)Algorithm).g(activeIv.I());
 						if (!flag)
 						{
-							throw new ApiException2(123, "Specified IV is not a valid size for this algorithm.");
+							throw new ComponentException(123, "Specified IV is not a valid size for this algorithm.");
 						}
 					}
 					else
@@ -942,7 +942,7 @@ namespace GoogleSheets
 						flag = BufferUtil.d(additionalAuthDataHex.W());
 						if (!flag)
 						{
-							throw new ApiException2(127, "AdditionalAuthData must be hex encoded.");
+							throw new ComponentException(127, "AdditionalAuthData must be hex encoded.");
 						}
 
 						additionalAuthDataBytes.p();
@@ -967,7 +967,7 @@ namespace GoogleSheets
 							flag = includeAuthTag;
 							if (!flag)
 							{
-								throw new ApiException2(126, "AuthTag must be specified.");
+								throw new ComponentException(126, "AuthTag must be specified.");
 							}
 
 						}
@@ -979,7 +979,7 @@ namespace GoogleSheets
 							}
 							catch (CryptographicException ex)
 							{
-								throw new ApiException2(125, ApiException2.A(ex));
+								throw new ComponentException(125, ComponentException.A(ex));
 							}
 
 						}
@@ -995,7 +995,7 @@ namespace GoogleSheets
 						}
 						catch (CryptographicException ex)
 						{
-							throw new ApiException2(125, ApiException2.A(ex));
+							throw new ComponentException(125, ComponentException.A(ex));
 						}
 
 					}
@@ -1044,7 +1044,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(ex);
+				throw new ComponentException(ex);
 			}
 		}
 		private byte[] ProcessBlock(bool encrypting, byte[] data, int length, bool isFinal)
@@ -1157,7 +1157,7 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					throw new ApiException2(0, ApiException2.A(ex));
+					throw new ComponentException(0, ComponentException.A(ex));
 				}
 
 				pendingBuffer.g(count);
@@ -1173,7 +1173,7 @@ namespace GoogleSheets
 					flag = count >= tagBytes;
 					if (!flag)
 					{
-						throw new ApiException2(128, "No AuthTag found!");
+						throw new ComponentException(128, "No AuthTag found!");
 					}
 
 					count -= tagBytes;
@@ -1187,14 +1187,14 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					int code = ApiException2.p(ex);
+					int code = ComponentException.p(ex);
 					flag = !(code == 2001);
 					if (!flag)
 					{
-						throw new ApiException2(128, "Invalid cipher text.");
+						throw new ComponentException(128, "Invalid cipher text.");
 					}
 
-					throw new ApiException2(code, ApiException2.A(ex));
+					throw new ComponentException(code, ComponentException.A(ex));
 				}
 
 				ResetProcessingState();
@@ -1265,7 +1265,7 @@ namespace GoogleSheets
 				flag = (read > 0 || encrypting || state == 3 || algorithmId == 6);
 				if (!flag)
 				{
-					throw new ApiException2(112, "Input cannot be empty.");
+					throw new ComponentException(112, "Input cannot be empty.");
 				}
 
 				buffer = ProcessBlock(encrypting, ApiClientBase.Y, 0, true);
@@ -1284,7 +1284,7 @@ namespace GoogleSheets
 			}
 			catch (IOException ex)
 			{
-				throw new ApiException2(104, "An I/O exception has occurred: " + ApiException2.A(ex));
+				throw new ComponentException(104, "An I/O exception has occurred: " + ComponentException.A(ex));
 			}
 			finally
 			{
@@ -1364,7 +1364,7 @@ namespace GoogleSheets
 			case 6:
 				return;
 			default:
-				throw new ApiException2(101, "Invalid CipherMode.");
+				throw new ComponentException(101, "Invalid CipherMode.");
 			}
 			AlgorithmHelper.F(Algorithm, cipher);
 		}
@@ -1379,7 +1379,7 @@ namespace GoogleSheets
 				flag = (name.d("sha1") || name.d("md5") || name.d("md2"));
 				if (!flag)
 				{
-					throw new ApiException2(101, "Invalid KeyPasswordAlgorithm.");
+					throw new ComponentException(101, "Invalid KeyPasswordAlgorithm.");
 				}
 
 			}
@@ -1463,7 +1463,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(107, "Block size is not valid for this algorithm.");
+				throw new ComponentException(107, "Block size is not valid for this algorithm.");
 			}
 			int length = GetIvLength(size);
 			Iv.Nm(length);
@@ -1495,13 +1495,13 @@ namespace GoogleSheets
 				flag = GetAlgorithmId() == 0;
 				if (!flag)
 				{
-					throw new ApiException2(501, "This algorithm is not FIPS compliant.");
+					throw new ComponentException(501, "This algorithm is not FIPS compliant.");
 				}
 
 				flag = (GetCipherMode() != 4 && !(GetCipherMode() == 2));
 				if (!flag)
 				{
-					throw new ApiException2(501, "CTS and OFB are not supported in FIPS compliant mode.");
+					throw new ComponentException(501, "CTS and OFB are not supported in FIPS compliant mode.");
 				}
 
 				flag = keyPassword.s() > 0;
@@ -1517,7 +1517,7 @@ namespace GoogleSheets
 							});
 						message.j("SHA1, ");
 						message.j("HMAC-SHA1, HMAC-SHA256, HMAC-SHA384, and HMAC-SHA512.");
-						throw new ApiException2(501, message.W());
+						throw new ComponentException(501, message.W());
 					}
 
 				}

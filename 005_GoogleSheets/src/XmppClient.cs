@@ -147,7 +147,7 @@ namespace GoogleSheets
 			{
 				this.Initialize();
 			}
-			catch (ApiException2)
+			catch (ComponentException)
 			{
 			}
 		}
@@ -240,7 +240,7 @@ namespace GoogleSheets
 		{
 			if (this.IsConnected())
 			{
-				throw new ApiException2(602, "Cannot change User while connected.");
+				throw new ComponentException(602, "Cannot change User while connected.");
 			} // End If
 			this.SetJid(user, this.GetJidDomain(), this.GetResource());
 			return ;
@@ -317,7 +317,7 @@ namespace GoogleSheets
 		{
 			if (this.IsConnected())
 			{
-				throw new ApiException2(602, "Cannot change Resource while connected.");
+				throw new ComponentException(602, "Cannot change Resource while connected.");
 			} // End If
 			this.SetJid(this.GetUser(), this.GetEffectiveUserName(), resource);
 			return ;
@@ -367,7 +367,7 @@ namespace GoogleSheets
 			if (this.authMethods.Length == 0)
 			{
 				String message = "Invalid argument: authentication method list contained no recognizable methods.";
-				throw new ApiException2(202, message);
+				throw new ComponentException(202, message);
 			} // End If
 			return ;
 		}
@@ -488,7 +488,7 @@ namespace GoogleSheets
 		{
 			if (index < 0 || index >= this.buddies.GetCount())
 			{
-				throw new ApiException2(202, "Invalid XMPPBuddyIndex.");
+				throw new ComponentException(202, "Invalid XMPPBuddyIndex.");
 			} // End If
 			if (this.buddies.GetItem(index) == null)
 			{
@@ -667,7 +667,7 @@ namespace GoogleSheets
 			{
 				this.LoginSequence();
 			}
-			catch (ApiException2 e)
+			catch (ComponentException e)
 			{
 				this.LogoutSequence();
 				throw e;
@@ -747,7 +747,7 @@ namespace GoogleSheets
 						}
 						else
 						{
-							throw new ApiException2(606, "User requires SSL, but the server does not support it.");
+							throw new ComponentException(606, "User requires SSL, but the server does not support it.");
 						} // End If
 					} // End If
 					this.Authenticate();
@@ -860,10 +860,10 @@ namespace GoogleSheets
 					} // End If
 				} // End For
 			}
-			catch (ApiException2 e)
+			catch (ComponentException e)
 			{
-				String message = "XML data is invalid: " + ApiException2.GetMessage(e);
-				throw new ApiException2(603, message);
+				String message = "XML data is invalid: " + ComponentException.GetMessage(e);
+				throw new ComponentException(603, message);
 			}
 			return ;
 		}
@@ -892,17 +892,17 @@ namespace GoogleSheets
 			if (!(serverDigest || serverPassword))
 			{
 				message = "Cannot authenticate using known IQ authentication methods.";
-				throw new ApiException2(607, message);
+				throw new ComponentException(607, message);
 			} // End If
 			if (!(usePlaintext || serverDigest))
 			{
 				message = "Cannot authenticate using digest IQ authentication.";
-				throw new ApiException2(607, message);
+				throw new ComponentException(607, message);
 			} // End If
 			if (!(useDigest || serverPassword))
 			{
 				message = "Cannot authenticate using plaintext IQ authentication.";
-				throw new ApiException2(607, message);
+				throw new ComponentException(607, message);
 			} // End If
 			count = this.stanzaXml.GetChildren().GetCount();
 			reply = new StringBuilderWrapper();
@@ -1043,7 +1043,7 @@ namespace GoogleSheets
 			} // End If
 			if (this.IsElement("failure", "urn:ietf:params:xml:ns:xmpp-sasl"))
 			{
-				throw new ApiException2(607, "SASL authentication failed.");
+				throw new ComponentException(607, "SASL authentication failed.");
 			} // End If
 			if (this.IsElement("success", "urn:ietf:params:xml:ns:xmpp-sasl"))
 			{
@@ -1053,7 +1053,7 @@ namespace GoogleSheets
 			}
 			else
 			{
-				throw new ApiException2(604, "Invalid server response during SASL authentication.");
+				throw new ComponentException(604, "Invalid server response during SASL authentication.");
 			} // End If
 			return ;
 		}
@@ -1105,7 +1105,7 @@ namespace GoogleSheets
 			if (!(digestAllowed || plaintextAllowed))
 			{
 				message = "Cannot authenticate using current AuthMethods.";
-				throw new ApiException2(607, message);
+				throw new ComponentException(607, message);
 			} // End If
 			this.AuthenticateIq(digestAllowed, plaintextAllowed);
 			return ;
@@ -1360,7 +1360,7 @@ namespace GoogleSheets
 				}
 				else
 				{
-					throw new ApiException2(601, "Server disconnected.");
+					throw new ComponentException(601, "Server disconnected.");
 				} // End If
 			} // End If
 			this.IdleTime = 0L;
@@ -1435,7 +1435,7 @@ namespace GoogleSheets
 				message = ((message.Length > 0)?message + ": ":"") + this.stanzaXml.GetText();
 				this.stanzaXml.SetXPath("..");
 			} // End If
-			this.SetPendingError(new ApiException2(code, message));
+			this.SetPendingError(new ComponentException(code, message));
 			this.ReportError(this.PendingError);
 			if (throwNow)
 			{
@@ -1459,7 +1459,7 @@ namespace GoogleSheets
 			String text;
 
 			message = "XMPP protocol error";
-			ApiException2 error = null;
+			ComponentException error = null;
 			try
 			{
 				this.stanzaXml.SetXPath("error");
@@ -1490,12 +1490,12 @@ namespace GoogleSheets
 				{
 					message += ".";
 				} // End If
-				error = new ApiException2(600, message);
+				error = new ComponentException(600, message);
 			}
-			catch (ApiException2 e)
+			catch (ComponentException e)
 			{
-				message = "XML data is invalid: " + ApiException2.GetMessage(e);
-				error = new ApiException2(e, 603, message);
+				message = "XML data is invalid: " + ComponentException.GetMessage(e);
+				error = new ComponentException(e, 603, message);
 			}
 			if (throwError)
 			{
@@ -1539,11 +1539,11 @@ namespace GoogleSheets
 						{
 							if (this.SupportsTls() == false)
 							{
-								throw new ApiException2(605, "TLS required but component is operating in plaintext mode.");
+								throw new ComponentException(605, "TLS required but component is operating in plaintext mode.");
 							} // End If
 							if (this.GetSslStartMode() == 3)
 							{
-								throw new ApiException2(605, "TLS required but SSL has been disabled.");
+								throw new ComponentException(605, "TLS required but SSL has been disabled.");
 							} // End If
 						} // End If
 						if (this.SupportsTls())
@@ -1891,7 +1891,7 @@ namespace GoogleSheets
 			catch(IOException e)
 			{
 				this.CloseTransfer(transfer, to, false, true);
-				this.OnError(611, "Read file error: " + ApiException2.GetMessage(e));
+				this.OnError(611, "Read file error: " + ComponentException.GetMessage(e));
 			}
 			return ;
 		}
@@ -1919,7 +1919,7 @@ namespace GoogleSheets
 				{
 					transfer.Open(this.statusSubtextRaw, this.downloadStream, this.overwrite);
 				}
-				catch (ApiException2 e)
+				catch (ComponentException e)
 				{
 					this.SendIqError(id, from, "not-acceptable");
 					this.CloseTransfer(transfer, from, false, false);
@@ -1946,7 +1946,7 @@ namespace GoogleSheets
 				{
 					this.SendIqError(id, from, "not-acceptable");
 					this.CloseTransfer(transfer, from, false, false);
-					this.OnError(611, "Write file error: " + ApiException2.GetMessage(e));
+					this.OnError(611, "Write file error: " + ComponentException.GetMessage(e));
 					return ;
 				}
 			}
@@ -1987,7 +1987,7 @@ namespace GoogleSheets
 						} // End If
 					} // End If
 				}
-				catch(ApiException2)
+				catch(ComponentException)
 				{
 				}
 				try
@@ -2001,7 +2001,7 @@ namespace GoogleSheets
 						success = false;
 						if (throwOnError)
 						{
-							throw new ApiException2(e);
+							throw new ComponentException(e);
 						} // End If
 					}
 				}
@@ -2084,7 +2084,7 @@ namespace GoogleSheets
 						this.CloseTransfer(transfer, from, false, false);
 						if (transfer.FileName == null || transfer.FileName.Length <= 0)
 						{
-							throw new ApiException2(611, "Cannot send file: filename cannot be empty.");
+							throw new ComponentException(611, "Cannot send file: filename cannot be empty.");
 						} // End If
 					}
 					else
@@ -2212,7 +2212,7 @@ namespace GoogleSheets
 			if (!this.IsElement("item"))
 			{
 				message = "XML data is invalid: expected \"item\" tag but found \"" + this.stanzaXml.GetElementName() + "\".";
-				throw new ApiException2(603, message);
+				throw new ComponentException(603, message);
 			} // End If
 
 			buddy.Jid = this.CreateJid(this.stanzaXml.GetAttribute("jid"));
@@ -2236,7 +2236,7 @@ namespace GoogleSheets
 				if (!this.IsElement("group"))
 				{
 					message = "XML data is invalid: expected \"group\" tag but found \"" + this.stanzaXml.GetElementName() + "\".";
-					throw new ApiException2(603, message);
+					throw new ComponentException(603, message);
 				} // End If
 				buddy.Group = buddy.Group + ((group > 1)?",":"") + this.stanzaXml.GetText();
 				this.stanzaXml.SetXPath("..");
@@ -2296,7 +2296,7 @@ namespace GoogleSheets
 				} // End If
 				this.incomingStream.Input(this.Codec.GetString(data));
 			}
-			catch (ApiException2 e)
+			catch (ComponentException e)
 			{
 				this.SetPendingError(e);
 			}
@@ -2394,10 +2394,10 @@ namespace GoogleSheets
 				else if (TextCodec.EqualsIgnoreCase(parent, "stream:stream"))
 				{
 					message = "XML data is invalid: encountered unknown root element tag \"" + this.stanzaXml.GetElementName() + "\".";
-					this.SetPendingError(new ApiException2(603, message));
+					this.SetPendingError(new ComponentException(603, message));
 				} // End If
 			}
-			catch (ApiException2 e)
+			catch (ComponentException e)
 			{
 				if (isResponse)
 				{

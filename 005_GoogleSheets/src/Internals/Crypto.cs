@@ -154,8 +154,8 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>An error of the crypto code (the same error as ApiException2).</summary>
-	internal sealed class CryptoException : ApiException2 {
+	/// <summary>An error of the crypto code (the same error as ComponentException).</summary>
+	internal sealed class CryptoException : ComponentException {
 		public CryptoException(int code, string message) : base(code, message) { }
 	}
 
@@ -184,7 +184,7 @@ namespace GoogleSheets {
 				S = args.L();
 				return "";
 			}
-			throw new ApiException2(202, "Unknown configuration setting: " + args.GetName() + ".");
+			throw new ComponentException(202, "Unknown configuration setting: " + args.GetName() + ".");
 		}
 
 		public virtual void ReportMessage(int code, string message) { }
@@ -713,7 +713,7 @@ namespace GoogleSheets {
 			try {
 				return DigestUtilities.GetDigest(n);
 			} catch (SecurityUtilityException) {
-				throw new ApiException2(101, "Invalid KeyPasswordAlgorithm.");
+				throw new ComponentException(101, "Invalid KeyPasswordAlgorithm.");
 			}
 		}
 	}

@@ -6,12 +6,12 @@ using System.Text;
 
 namespace GoogleSheets {
 	/// <summary>An error of the protocol components (XMPP, digest, crypto, archive): a numeric code and a message.</summary>
-	internal class ApiException2 : Exception {
+	internal class ComponentException : Exception {
 		private readonly int code;
-		public ApiException2(int code, string message) : base(message) { this.code = code; }
-		public ApiException2(Exception inner, int code, string message) : base(message, inner) { this.code = code; }
+		public ComponentException(int code, string message) : base(message) { this.code = code; }
+		public ComponentException(Exception inner, int code, string message) : base(message, inner) { this.code = code; }
 		/// <summary>An I/O failure as a protocol error (code 611).</summary>
-		public ApiException2(Exception inner) : base(inner == null ? "" : inner.Message, inner) { this.code = 611; }
+		public ComponentException(Exception inner) : base(inner == null ? "" : inner.Message, inner) { this.code = 611; }
 		public int GetCode() { return code; }
 		public int L() { return code; }
 		public string GetMessageText() { return Message; }
@@ -20,7 +20,7 @@ namespace GoogleSheets {
 		public static string GetMessage(Exception e) { return A(e); }
 		/// <summary>The code of an error: its own code, 2001 for a cipher text that does not decrypt, else 0.</summary>
 		public static int p(Exception e) {
-			if (e is ApiException2) return ((ApiException2)e).GetCode();
+			if (e is ComponentException) return ((ComponentException)e).GetCode();
 			return e is System.Security.Cryptography.CryptographicException ? 2001 : 0;
 		}
 	}
@@ -64,7 +64,7 @@ namespace GoogleSheets {
 					foreach (byte b in data) hex.Append(b.ToString("x2", CultureInfo.InvariantCulture));
 					return Encoding.ASCII.GetBytes(hex.ToString());
 				}
-				default: throw new ApiException2(101, "Unsupported transform " + transform + ".");
+				default: throw new ComponentException(101, "Unsupported transform " + transform + ".");
 			}
 		}
 
@@ -93,7 +93,7 @@ namespace GoogleSheets {
 					for (int i = 0; i < bytes.Length; i++) bytes[i] = byte.Parse(text.Substring(2 * i, 2), NumberStyles.HexNumber, CultureInfo.InvariantCulture);
 					return bytes;
 				}
-				default: throw new ApiException2(101, "Transform " + transform + " cannot be undone.");
+				default: throw new ComponentException(101, "Transform " + transform + " cannot be undone.");
 			}
 		}
 
@@ -180,10 +180,10 @@ namespace GoogleSheets {
 		internal readonly object dny = new object();
 		internal abstract void RU(string text);
 		internal abstract void C(byte[] data, string first, string second, string text, bool[] options);
-		internal abstract void t(ApiException2 error, object first, object second);
-		internal abstract void Rx(ApiException2 error);
-		internal abstract void RR(ApiException2 error);
-		internal abstract void y(string name, ApiException2 error);
-		internal abstract void Ry(ApiException2 error);
+		internal abstract void t(ComponentException error, object first, object second);
+		internal abstract void Rx(ComponentException error);
+		internal abstract void RR(ComponentException error);
+		internal abstract void y(string name, ComponentException error);
+		internal abstract void Ry(ComponentException error);
 	}
 }

@@ -13,7 +13,7 @@ namespace GoogleSheets {
 	/// the response saved to a file (C) or a stream (A, y; R() gives it) or kept (cg), its status
 	/// line (cQ) and header lines (cr), the timeout (tH, cb), a limit on the bytes taken (tk), the
 	/// raw request and response kept when asked (KN, lX; J and dsy hold the request). A status
-	/// outside 2xx throws with the status (ApiException2, its code the status).
+	/// outside 2xx throws with the status (ComponentException, its code the status).
 	/// </summary>
 	internal class DriveClientBase : ApiClientBase {
 		private string url = "";
@@ -145,7 +145,7 @@ namespace GoogleSheets {
 				response = (HttpWebResponse)request.GetResponse();
 			} catch (WebException e) {
 				response = e.Response as HttpWebResponse;
-				if (response == null) throw new ApiException2(e, 301, e.Message);
+				if (response == null) throw new ComponentException(e, 301, e.Message);
 			}
 			using (response) {
 				int status = (int)response.StatusCode;
@@ -156,7 +156,7 @@ namespace GoogleSheets {
 				OnStatus(status, statusLine);
 				bool success = status >= 200 && status < 300;
 				using (Stream stream = response.GetResponseStream()) Receive(stream, success);
-				if (!success) throw new ApiException2(status, statusLine);
+				if (!success) throw new ComponentException(status, statusLine);
 			}
 		}
 
@@ -176,7 +176,7 @@ namespace GoogleSheets {
 				byte[] chunk = new byte[65536];
 				long taken = 0;
 				for (int read; (read = stream.Read(chunk, 0, chunk.Length)) > 0; ) {
-					if (interrupted) throw new ApiException2(302, "The transfer was interrupted.");
+					if (interrupted) throw new ComponentException(302, "The transfer was interrupted.");
 					if (limit > 0 && taken + read > limit) read = (int)(limit - taken);
 					if (file != null) file.Write(chunk, 0, read);
 					else if (sink != null) sink.WriteRange(chunk, 0, read);

@@ -139,7 +139,7 @@ namespace GoogleSheets {
 			try {
 				root = new JavaScriptSerializer { MaxJsonLength = int.MaxValue }.DeserializeObject(text ?? "");
 			} catch (ArgumentException e) {
-				throw new ApiException2(603, "Invalid JSON: " + e.Message);
+				throw new ComponentException(603, "Invalid JSON: " + e.Message);
 			}
 			loaded = true;
 			trail.Clear();
@@ -150,7 +150,7 @@ namespace GoogleSheets {
 		public string ql() { return path; }
 		public void Fb(string value) {
 			List<KeyValuePair<string, object>> found = Resolve(value);
-			if (found == null) throw new ApiException2(602, "XPath not found: " + value + ".");
+			if (found == null) throw new ComponentException(602, "XPath not found: " + value + ".");
 			trail.Clear();
 			trail.AddRange(found);
 			path = PathOf(trail);
@@ -185,7 +185,7 @@ namespace GoogleSheets {
 		}
 
 		private object Current() {
-			if (!loaded) throw new ApiException2(602, "No JSON document has been read.");
+			if (!loaded) throw new ComponentException(602, "No JSON document has been read.");
 			return trail.Count == 0 ? root : trail[trail.Count - 1].Value;
 		}
 

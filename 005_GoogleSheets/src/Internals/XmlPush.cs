@@ -211,13 +211,13 @@ namespace GoogleSheets {
 			try {
 				using (XmlReader reader = XmlReader.Create(new StringReader(xml), settings, new XmlParserContext(null, names, null, XmlSpace.None))) document.Load(reader);
 			} catch (XmlException e) {
-				throw new ApiException2(603, e.Message);
+				throw new ComponentException(603, e.Message);
 			}
 			Load(document);
 		}
 
 		public void SetXPath(string path) {
-			try { ob(path); } catch (ApiException e) { throw new ApiException2(e, 603, e.Message); }
+			try { ob(path); } catch (ApiException e) { throw new ComponentException(e, 603, e.Message); }
 		}
 		public bool TrySetXPath(string path) {
 			if (!Exists(path)) return false;

@@ -116,7 +116,7 @@ namespace GoogleSheets {
 		protected internal int HandlerState;
 		protected internal long IdleTime;
 		protected internal string LastStanza = "";
-		protected internal ApiException2 PendingError;
+		protected internal ComponentException PendingError;
 		/// <summary>The state handed to file transfers that end (none is kept).</summary>
 		protected internal object EmptyState { get { return null; } }
 
@@ -143,7 +143,7 @@ namespace GoogleSheets {
 				recordFile = args.GetString();
 				return "";
 			}
-			throw new ApiException2(202, "Unknown configuration setting: " + args.GetName() + ".");
+			throw new ComponentException(202, "Unknown configuration setting: " + args.GetName() + ".");
 		}
 
 		/// <summary>Applies a setting name=value, or gives a setting's value.</summary>
@@ -175,9 +175,9 @@ namespace GoogleSheets {
 
 		/// <summary>Connects to the remote host (through the firewall, if any).</summary>
 		public void OpenConnection(bool wait, bool notify) {
-			if (Util.fY(remoteHost)) throw new ApiException2(202, "No remote host is set.");
+			if (Util.fY(remoteHost)) throw new ComponentException(202, "No remote host is set.");
 			try {
-				if (firewallType >= 2 && !Util.fY(firewallHost)) throw new ApiException2(202, "A SOCKS firewall is not supported; use a tunnelling firewall.");
+				if (firewallType >= 2 && !Util.fY(firewallHost)) throw new ComponentException(202, "A SOCKS firewall is not supported; use a tunnelling firewall.");
 				bool tunnel = firewallType == 1 && !Util.fY(firewallHost);
 				client = new TcpClient();
 				client.ReceiveTimeout = client.SendTimeout = timeout * 1000;
@@ -187,7 +187,7 @@ namespace GoogleSheets {
 				if (tunnel) Tunnel();
 			} catch (SocketException e) {
 				client = null;
-				throw new ApiException2(e, 301, "Could not connect to " + remoteHost + ": " + e.Message);
+				throw new ComponentException(e, 301, "Could not connect to " + remoteHost + ": " + e.Message);
 			}
 			State = 1;
 			IdleTime = 0L;
@@ -207,7 +207,7 @@ namespace GoogleSheets {
 				reply.Append((char)b);
 			}
 			string status = reply.ToString();
-			if (!status.StartsWith("HTTP/") || status.Length < 12 || status[9] != '2') throw new ApiException2(301, "The firewall refused the tunnel: " + status.Split('\r')[0]);
+			if (!status.StartsWith("HTTP/") || status.Length < 12 || status[9] != '2') throw new ComponentException(301, "The firewall refused the tunnel: " + status.Split('\r')[0]);
 		}
 
 		/// <summary>SSL from the start of the connection.</summary>
@@ -219,14 +219,14 @@ namespace GoogleSheets {
 			try {
 				ssl.AuthenticateAsClient(remoteHost);
 			} catch (Exception e) {
-				throw new ApiException2(e, 302, "TLS negotiation failed: " + e.Message);
+				throw new ComponentException(e, 302, "TLS negotiation failed: " + e.Message);
 			}
 			stream = ssl;
 			OnStatusChanged(0, "TLS negotiated with " + remoteHost + ".");
 		}
 
 		public void SendBytes(byte[] data) {
-			if (!IsConnected()) throw new ApiException2(301, "Not connected.");
+			if (!IsConnected()) throw new ComponentException(301, "Not connected.");
 			Record(data);
 			stream.Write(data, 0, data.Length);
 			stream.Flush();
@@ -267,7 +267,7 @@ namespace GoogleSheets {
 			IdleTime += Math.Max(1L, Environment.TickCount - started);
 			if (operating && timeout > 0 && IdleTime > timeout * 1000L) {
 				operating = false;
-				throw new ApiException2(301, "Timeout.");
+				throw new ComponentException(301, "Timeout.");
 			}
 		}
 
@@ -282,17 +282,17 @@ namespace GoogleSheets {
 			OnDisconnect();
 		}
 
-		protected internal void SetPendingError(ApiException2 error) { PendingError = error; }
+		protected internal void SetPendingError(ComponentException error) { PendingError = error; }
 		protected internal void ThrowIfError() {
-			ApiException2 error = PendingError;
+			ComponentException error = PendingError;
 			PendingError = null;
 			if (error != null) throw error;
 		}
-		protected internal void ReportError(ApiException2 error) { if (error != null) OnError(error.GetCode(), error.Message); }
+		protected internal void ReportError(ComponentException error) { if (error != null) OnError(error.GetCode(), error.Message); }
 
 		/// <summary>NTLM and Kerberos tokens come from the Windows security provider, which is not here: refused.</summary>
 		protected internal string GetAuthToken(string mechanism, string user, string password, string target, string challenge) {
-			throw new ApiException2(607, mechanism + " authentication needs the Windows security provider, which is not available.");
+			throw new ComponentException(607, mechanism + " authentication needs the Windows security provider, which is not available.");
 		}
 		protected internal string GetKerberosSpn() { return ""; }
 		protected internal string UnwrapKerberosToken(string token, string user) { return GetAuthToken("Kerberos", user, null, null, token); }
@@ -384,7 +384,7 @@ namespace GoogleSheets {
 			OutputStream = output;
 			if (output == null) {
 				string path = Path.Combine(Util.fY(folder) ? "." : folder, Path.GetFileName(FileName));
-				if (File.Exists(path) && !overwrite) throw new ApiException2(611, "The file " + path + " exists.");
+				if (File.Exists(path) && !overwrite) throw new ComponentException(611, "The file " + path + " exists.");
 				file = new FileStream(path, FileMode.Create, FileAccess.Write);
 			}
 			IsOpen = true;
@@ -446,7 +446,7 @@ namespace GoogleSheets {
 				z.next_out_index = 0;
 				z.avail_out = chunk.Length;
 				int result = deflate ? z.deflate(JZlib.Z_SYNC_FLUSH) : z.inflate(JZlib.Z_SYNC_FLUSH);
-				if (result != JZlib.Z_OK && result != JZlib.Z_BUF_ERROR && result != JZlib.Z_STREAM_END) throw new ApiException2(603, "Compressed stream error: " + z.msg);
+				if (result != JZlib.Z_OK && result != JZlib.Z_BUF_ERROR && result != JZlib.Z_STREAM_END) throw new ComponentException(603, "Compressed stream error: " + z.msg);
 				output.Write(chunk, 0, chunk.Length - z.avail_out);
 			} while (z.avail_out == 0);
 			return output.ToArray();
