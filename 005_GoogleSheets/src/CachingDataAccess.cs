@@ -7,7 +7,7 @@ using System.Linq;
 namespace GoogleSheets
 {
     // Metadata caching.
-    internal partial class CachingDataAccess : BaseDataAccess2, IDataAccess
+    internal partial class CachingDataAccess : ITypedTableSource, IDataAccess
     {
         /// <summary>
         /// Wraps the next data-access layer and serves metadata from a cache entry shared by every
@@ -492,11 +492,11 @@ namespace GoogleSheets
                     }
 
                     
-                    // Only a BaseDataAccess2 next layer can filter by type. Any other layer gets a
+                    // Only a ITypedTableSource next layer can filter by type. Any other layer gets a
                     // plain GetTables call and the types are dropped.
-                    if (next is BaseDataAccess2)
+                    if (next is ITypedTableSource)
                     {
-                        tables = ((BaseDataAccess2)next).GetTablesWithTypes(catalog, schema, tableName, types);
+                        tables = ((ITypedTableSource)next).GetTablesWithTypes(catalog, schema, tableName, types);
                     }
                     else
                     {
@@ -535,9 +535,9 @@ namespace GoogleSheets
                     Console.Out.WriteLine(String.Format("MetadataQuery: calling next getTables({0}, {1}, {2})", catalog, schema, tableName));
                 }
 
-                if (next is BaseDataAccess2)
+                if (next is ITypedTableSource)
                 {
-                    tables = ((BaseDataAccess2)next).GetTablesWithTypes(catalog, schema, tableName, types);
+                    tables = ((ITypedTableSource)next).GetTablesWithTypes(catalog, schema, tableName, types);
                 }
                 else
                 {

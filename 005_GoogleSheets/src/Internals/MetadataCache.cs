@@ -4,7 +4,7 @@ using EvdeFen.Sql;
 
 namespace GoogleSheets {
 	/// <summary>A data-access layer that can list the tables of some types (CachingDataAccess asks its next layer for them).</summary>
-	internal interface BaseDataAccess2 {
+	internal interface ITypedTableSource {
 		TableInfo[] GetTablesWithTypes(string catalog, string schema, string tableName, string[] types);
 	}
 
