@@ -8,7 +8,7 @@ namespace GoogleSheets
 	// XMPPAgent Class Implementation
 	// **************************************************************	
 	
-	internal sealed class XmppClient:ConnectionBase2,IXmppSession
+	internal sealed class XmppClient:TcpConnectionBase,IXmppSession
 	{
 
 		// Internal Declarations

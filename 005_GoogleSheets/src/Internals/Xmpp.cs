@@ -91,7 +91,7 @@ namespace GoogleSheets {
 	/// operation that waits longer than the timeout. Errors met while reading are kept (PendingError)
 	/// and thrown by ThrowIfError.
 	/// </summary>
-	internal class ConnectionBase2 {
+	internal class TcpConnectionBase {
 		private string remoteHost = "";
 		private int remotePort;
 		private int timeout = 60;
@@ -120,7 +120,7 @@ namespace GoogleSheets {
 		/// <summary>The state handed to file transfers that end (none is kept).</summary>
 		protected internal object EmptyState { get { return null; } }
 
-		public ConnectionBase2(object owner, object context) { SetProtocolSettings(owner); }
+		public TcpConnectionBase(object owner, object context) { SetProtocolSettings(owner); }
 
 		public virtual void SetProtocolSettings(object settings) { }
 		public virtual void Reset() { }
