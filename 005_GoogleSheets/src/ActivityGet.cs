@@ -7,7 +7,7 @@ namespace GoogleSheets
 	/// Runs the single-activity lookup: builds the request URL from the "id" input, sends one GET,
 	/// and flattens the JSON reply into one pushed result row.
 	/// </summary>
-	internal class ActivityGet : ApiClientBase2, IApiMethod
+	internal class ActivityGet : GooglePlusServiceBase, IApiMethod
 	{
         public void Execute(IRequestContext k)
         {

@@ -7,7 +7,7 @@ namespace GoogleSheets
 	/// Lists a user's public activities. Each array element becomes its own result row, flattened
 	/// in the same way as the single-activity lookup.
 	/// </summary>
-	internal class ActivityList : ApiClientBase2, IApiMethod
+	internal class ActivityList : GooglePlusServiceBase, IApiMethod
 	{
         public void Execute(IRequestContext k)
         {

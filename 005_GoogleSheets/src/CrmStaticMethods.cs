@@ -9,7 +9,7 @@ namespace GoogleSheets
     /// Command that searches public activities and turns each entry of the reply's "items" array
     /// into one result row.
     /// </summary>
-    internal class ActivitySearch : ApiClientBase2, IApiMethod
+    internal class ActivitySearch : GooglePlusServiceBase, IApiMethod
     {
       /// <summary>
       /// Init is called when a command is initialized.
@@ -26,7 +26,7 @@ namespace GoogleSheets
         agt = p;
 				// The URL is built up one piece at a time. The query is always appended, and each
 				// optional input is added only when it is non-empty.
-				string Gh = ApiClientBase2.p + "activities";
+				string Gh = GooglePlusServiceBase.p + "activities";
 
 				// Search query
 				string serchquery = p.HY("query");
@@ -313,7 +313,7 @@ namespace GoogleSheets
     /// <summary>
     /// Command that lists the comments on one activity and writes one result row per comment.
     /// </summary>
-    internal class ActivityCommentList : ApiClientBase2, IApiMethod
+    internal class ActivityCommentList : GooglePlusServiceBase, IApiMethod
     {
       /// <summary>
       /// Init is called when a command is initialized.
@@ -326,7 +326,7 @@ namespace GoogleSheets
         agt = p;
 				// The activity id becomes part of the path itself, so an empty id is refused
 				// before the URL is built.
-				string Gh = ApiClientBase2.p + "activities/";
+				string Gh = GooglePlusServiceBase.p + "activities/";
 
 				// retrieve the Id of the activity to get comments for
 				string activityId = p.HY("activityid");
@@ -504,7 +504,7 @@ namespace GoogleSheets
     /// <summary>
     /// Command that fetches one person's profile. The whole reply becomes a single result row.
     /// </summary>
-    internal class PersonGet : ApiClientBase2, IApiMethod
+    internal class PersonGet : GooglePlusServiceBase, IApiMethod
     {
       /// <summary>
       /// Init is called when a command is initialized.
@@ -516,7 +516,7 @@ namespace GoogleSheets
 
         agt = p;
         //start the query by getting all the profile information for the specified user
-				string Gh = ApiClientBase2.p + "people/";
+				string Gh = GooglePlusServiceBase.p + "people/";
 
 				// retrieve the Id of the person to get users for
 				string userId = p.HY("userid");

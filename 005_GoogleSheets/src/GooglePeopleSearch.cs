@@ -5,7 +5,7 @@ namespace GoogleSheets
 	/// Reads the people search JSON and emits one result row per person, flattening nested objects
 	/// into prefixed column names.
 	/// </summary>
-	class GooglePeopleSearch : ApiClientBase2, IApiMethod
+	class GooglePeopleSearch : GooglePlusServiceBase, IApiMethod
 	{
 		public void Execute(IRequestContext context)
 		{
@@ -17,7 +17,7 @@ namespace GoogleSheets
 			agt = context;
 			// The query parameter is always appended first, so every later parameter can be joined
 			// with "&".
-			string url = ApiClientBase2.p + "people/";
+			string url = GooglePlusServiceBase.p + "people/";
 			string query = context.HY("query");
 			url = url + "?query=" + Util.fV(query);
 			string language = context.HY("language");

@@ -114,7 +114,7 @@ namespace GoogleSheets {
 	/// The base of the Google+ operations of the other version (activities, comments, people): the
 	/// service URL (p, BaseUrl) and the JSON reader of the response (h; Json is its other name).
 	/// </summary>
-	internal class ApiClientBase2 : GoogleServiceBase {
+	internal class GooglePlusServiceBase : GoogleServiceBase {
 		public static string p = "https://www.googleapis.com/plus/v1/";
 		public static string BaseUrl = p;
 		protected internal JsonReader h = new JsonReader();
