@@ -22,7 +22,7 @@ namespace GoogleSheets
             // request is sent without it.
             String o = k.GetInput("id");
             if (Util.IsNullOrEmpty(o))
-                throw ErrorFactory2.Create("PlusActivityGetException", "The Id must be specified.", new object[0]);
+                throw ApiErrorFactory.Create("PlusActivityGetException", "The Id must be specified.", new object[0]);
             // The id is URL-encoded because it becomes a path segment; a raw slash or question
             // mark would change the resource the request addresses.
             l += Util.UrlEncode(o);

@@ -20,7 +20,7 @@ namespace GoogleSheets
             String l = BaseUrl + "people/";
             String o = k.GetInput("userid");
             if (Util.IsNullOrEmpty(o))
-                throw ErrorFactory2.Create("PlusActivityListException", "The UserId parameter must be specified.", new object[0]);
+                throw ApiErrorFactory.Create("PlusActivityListException", "The UserId parameter must be specified.", new object[0]);
             // The user id is URL-encoded inside the path. The query starts with "alt=json", so
             // every optional parameter after it is appended with "&".
             l = l + Util.UrlEncode(o) + "/activities/public?alt=json";
@@ -30,7 +30,7 @@ namespace GoogleSheets
             // "me" means the authenticated user, so it cannot be resolved without a token. The
             // input is rejected before any request is sent.
             if (o.Equals("me") && Util.IsNullOrEmpty(v))
-                throw ErrorFactory2.Create("PlusActivityListException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
+                throw ApiErrorFactory.Create("PlusActivityListException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
 
             // maxresults and pagetoken are appended only when non-empty; when left out, the query
             // carries no value for them.

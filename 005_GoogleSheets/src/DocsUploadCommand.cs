@@ -98,7 +98,7 @@ namespace GoogleSheets{
 						throw new ParameterMissingException(ex);
 					}
 				} else {
-					throw ErrorFactory2.Create("DocsUploadException", "Provide a name for the document.", new object[0]);
+					throw ApiErrorFactory.Create("DocsUploadException", "Provide a name for the document.", new object[0]);
 				}
 			}
 			// Query string added only after the folder path is complete.
@@ -115,7 +115,7 @@ namespace GoogleSheets{
 			if (ResponseHeaders.ContainsKey("location")) {
 				location = (string)ResponseHeaders.Get("location");
 			} else {
-				throw ErrorFactory2.Create("DocsUploadException", "The files could not be uploaded.", new object[0]);
+				throw ApiErrorFactory.Create("DocsUploadException", "The files could not be uploaded.", new object[0]);
 			}
 			// A local file is preferred over data even though data is described as overriding it.
 			// An empty data string still counts as present and is sent.
@@ -124,7 +124,7 @@ namespace GoogleSheets{
 			} else if (data != null) {
 				response = SendRequestFull(UpdateAction, data, authToken, location, headers, "", contentType, "3.0");
 			} else {
-				throw ErrorFactory2.Create("DocsUploadException", "Either LocalFile or FileData must be specified.", new object[0]);
+				throw ApiErrorFactory.Create("DocsUploadException", "Either LocalFile or FileData must be specified.", new object[0]);
 			}
 			string entry = "/entry";
 			RssDataQuery result = new RssDataQuery(context, response);

@@ -69,11 +69,11 @@ namespace GoogleSheets
                 {
                     feedUrl = FindContentSource(context, token);
                     if (Util.fY(feedUrl))
-                        throw ErrorFactory2.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
+                        throw ApiErrorFactory.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ErrorFactory2.j("RenameWorksheetException", "The feed link, Id, or name must be specified.");
+                    throw ApiErrorFactory.j("RenameWorksheetException", "The feed link, Id, or name must be specified.");
                 }
             }
 
@@ -100,7 +100,7 @@ namespace GoogleSheets
             }
             if (Util.fY(editLink))
             {
-                throw ErrorFactory2.j("RenameWorksheetException",
+                throw ApiErrorFactory.j("RenameWorksheetException",
                     "Sheet cannot be renamed: No sheet with name {0} can be found.", oldName);
             }
 

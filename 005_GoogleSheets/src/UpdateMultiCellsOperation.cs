@@ -86,7 +86,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    throw ErrorFactory2.j("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+                    throw ApiErrorFactory.j("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
                 }
             }
 

@@ -292,7 +292,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>Makes the provider's error for a source and a message.</summary>
-	internal static class ErrorFactory2 {
+	internal static class ApiErrorFactory {
 		public static ApiException j(string source, string message) { return new ApiException(source, message); }
 		/// <summary>An error whose message is a format with its arguments.</summary>
 		public static ApiException j(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
