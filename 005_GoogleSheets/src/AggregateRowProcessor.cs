@@ -6,7 +6,7 @@ namespace GoogleSheets
 	/// </summary>
 	internal class AggregateRowProcessor : RowProcessor
 	{
-		protected internal StringList2<string[]> aggregateColumns = new StringList2<string[]>();
+		protected internal GrowableList<string[]> aggregateColumns = new GrowableList<string[]>();
 		internal ResultWriter aggregate;
 
 		public override void Initialize(IRequestContext a)

@@ -18,7 +18,7 @@ namespace GoogleSheets
 					this.context.le();
 					num++;
 				}
-				this.pendingRows = new StringList2<StringList2<object>>();
+				this.pendingRows = new GrowableList<GrowableList<object>>();
 			}
 		}
 
@@ -79,14 +79,14 @@ namespace GoogleSheets
 							this.FlushRows();
 						}
 					}
-					this.currentRow = new StringList2<object>();
+					this.currentRow = new GrowableList<object>();
 				}
 				catch (Exception ex)
 				{
 					// A failure is stored rather than thrown, and the current row is then
 					// replaced.
 					this.error = new ApiException("CSVHandler", Util.ar(ex));
-					this.currentRow = new StringList2<object>();
+					this.currentRow = new GrowableList<object>();
 				}
 			}
 		}
@@ -95,9 +95,9 @@ namespace GoogleSheets
 
 		private Exception error;
 
-		private StringList2<object> currentRow;
+		private GrowableList<object> currentRow;
 
-		private StringList2<StringList2<object>> pendingRows;
+		private GrowableList<GrowableList<object>> pendingRows;
 
 		private JsonObjectMap columnMap;
 

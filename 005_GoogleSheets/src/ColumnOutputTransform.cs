@@ -41,6 +41,6 @@ namespace GoogleSheets
             }
         }
 
-        private StringList2<string> dateColumns = new StringList2<string>();
+        private GrowableList<string> dateColumns = new GrowableList<string>();
     }
 }

@@ -18,25 +18,25 @@ namespace GoogleSheets
 
     /// <summary> * List of all Error Codes.
     /// </summary>
-    private StringList2<string> errorCodes = null;
+    private GrowableList<string> errorCodes = null;
 
-    private StringList2<string> errorMessages = null;
+    private GrowableList<string> errorMessages = null;
 
-    protected internal StringList2<string> CodePaths = null;
+    protected internal GrowableList<string> CodePaths = null;
 
     /// <summary> * List of all Error Message Paths to extract error.
     /// </summary>
-    protected internal StringList2<string> MessagePaths = null;
+    protected internal GrowableList<string> MessagePaths = null;
 
     /// <summary> * List of all Throttling Patterns to look for.
     /// </summary>
-    protected internal StringList2<string> RetryPaths = null;
+    protected internal GrowableList<string> RetryPaths = null;
 
 		protected internal static readonly string DefaultErrorCode="500";
 
 		private string commonPath;
 
-		protected internal StringList2<NotFoundError> RetryRules;
+		protected internal GrowableList<NotFoundError> RetryRules;
 		public ErrorResponseParser(IRequestContext context) {
 			this.ParseSettings(context);
 		}
@@ -114,13 +114,13 @@ namespace GoogleSheets
       if (0 < value.Length && this.CodePaths.Contains(path))
       {
         if (null == this.errorCodes)
-          this.errorCodes = new StringList2<string>();
+          this.errorCodes = new GrowableList<string>();
         errorCodes.Add(Util.fT(value));
       }
       if (0 < value.Length && this.MessagePaths.Contains(path))
       {
         if (null == this.errorMessages)
-          this.errorMessages = new StringList2<string>();
+          this.errorMessages = new GrowableList<string>();
         this.errorMessages.Add(Util.fT(value));
       }
     }
@@ -132,7 +132,7 @@ namespace GoogleSheets
     {
       Item settings = context.lG();
       if (0 < settings.HG("errormessagepath")) {
-		  this.MessagePaths = new StringList2<string>();
+		  this.MessagePaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errormessagepath"); i++) {
 			string path = settings.Yk("errormessagepath", i);
 			this.MessagePaths.Add(path);
@@ -140,7 +140,7 @@ namespace GoogleSheets
 
       }
       if (0 < settings.HG("errorcodepath")) {
-		  this.CodePaths = new StringList2<string>();
+		  this.CodePaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errorcodepath"); i++) {
 			this.CodePaths.Add(settings.Yk("errorcodepath", i));
 		}
@@ -154,8 +154,8 @@ namespace GoogleSheets
 		  if (!Util.fY(settings.Hr("retrymatch")) && Util.YP(settings.Hr("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
-		  this.RetryRules = new StringList2<NotFoundError>();
-		  this.RetryPaths = new StringList2<string>();
+		  this.RetryRules = new GrowableList<NotFoundError>();
+		  this.RetryPaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errorretrypath"); i++) {
 			NotFoundError rule = new NotFoundError("");
 			rule.u(settings.Yk("errorretrypath", i));
@@ -178,7 +178,7 @@ namespace GoogleSheets
     /// @param paths
     /// @return  
     /// </summary>
-    private static string GetCommonPrefix(string initialValue, StringList2<string> paths)
+    private static string GetCommonPrefix(string initialValue, GrowableList<string> paths)
     {
       foreach (string path in paths) {
 		  if (null == initialValue) {

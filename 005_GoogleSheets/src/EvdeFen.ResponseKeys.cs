@@ -567,7 +567,7 @@ namespace GoogleSheets
     /// Marks a result row as successful only when it has no "message" field, then adds it to the
     /// results.
     /// </summary>
-    protected internal static void RecordErrors(Item row, StringList2<Item> results)
+    protected internal static void RecordErrors(Item row, GrowableList<Item> results)
     {
       //Success/Failure
       row.YT("ErrorMessage", row.Hr("message")); //Message will be null if there is no error.

@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	/// </summary>
 	internal abstract class InsertOperation :SheetsConnection,IDescribed,IApiMethod,IWriter{
 		internal static char[] Delimiters;
-		protected internal StringList2<Item> pendingRows=new StringList2<Item>();
+		protected internal GrowableList<Item> pendingRows=new GrowableList<Item>();
 		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
 		protected internal ResultInfoReader rowSource;
 		protected internal string tableName;

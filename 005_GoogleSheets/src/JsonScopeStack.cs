@@ -10,7 +10,7 @@ namespace GoogleSheets
   {
     /// <summary> * Stack of the open JSON scopes
     /// </summary>
-    private StringList2<JsonScope> scopes;
+    private GrowableList<JsonScope> scopes;
 
     /// <summary> * Current active depth
     /// </summary>
@@ -26,7 +26,7 @@ namespace GoogleSheets
     /// </summary>
     public JsonScopeStack()
     {
-      scopes = new StringList2<JsonScope>();
+      scopes = new GrowableList<JsonScope>();
       depth = -1;
     }
 

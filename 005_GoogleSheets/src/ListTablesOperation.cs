@@ -75,7 +75,7 @@ namespace GoogleSheets {
 				}
 			}
 			ObjectList sources = ListSpreadsheets();
-			StringList2<SheetInfo> sheets = new StringList2<SheetInfo>();
+			GrowableList<SheetInfo> sheets = new GrowableList<SheetInfo>();
 			if (sources != null)
 			{
 				foreach (object source in sources)
@@ -344,7 +344,7 @@ namespace GoogleSheets {
 		/// per-sheet tables. A definition that matches no sheet is still emitted, under its name
 		/// only.
 		/// </summary>
-		protected internal void EmitTables(bool useSimpleNames, StringList2<SheetInfo> sheets, KeyIndexMap<string, TableDefinition> definedTables)
+		protected internal void EmitTables(bool useSimpleNames, GrowableList<SheetInfo> sheets, KeyIndexMap<string, TableDefinition> definedTables)
 		{
 			KeyIndexMap<string, SheetInfo> definedSheets = new KeyIndexMap<string, SheetInfo>();
 			if (definedTables.B() > 0)

@@ -10,8 +10,8 @@ namespace GoogleSheets {
   {
     
     int capacity;
-    StringList2<TKey> keys;
-    StringList2<TValue> values;
+    GrowableList<TKey> keys;
+    GrowableList<TValue> values;
 
     public LruCache()
       : this(20) {
@@ -21,8 +21,8 @@ namespace GoogleSheets {
     {
       this.capacity = capacity;
 
-      keys = new StringList2<TKey>(capacity);
-      values = new StringList2<TValue>(capacity);
+      keys = new GrowableList<TKey>(capacity);
+      values = new GrowableList<TValue>(capacity);
     }
 
     public bool ContainsKey(TKey key) {
@@ -35,7 +35,7 @@ namespace GoogleSheets {
         int index;
         TValue value;
     
-        StringList2<TKey> syncRoot;
+        GrowableList<TKey> syncRoot;
 
         Monitor.Enter(syncRoot = keys);
         try {
@@ -62,7 +62,7 @@ namespace GoogleSheets {
 
     public void Put(TKey key, TValue value) {
         int index;
-        StringList2<TKey> syncRoot;
+        GrowableList<TKey> syncRoot;
     
         Monitor.Enter(syncRoot = keys);
         try {

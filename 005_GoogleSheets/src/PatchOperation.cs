@@ -6,7 +6,7 @@ namespace GoogleSheets {
 	/// dbh is non-empty.
 	/// </summary>
 	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter,IRowSource{
-		protected internal StringList2<Item> updateRows=new StringList2<Item>();
+		protected internal GrowableList<Item> updateRows=new GrowableList<Item>();
 		protected internal EvdeFen.Sql.ColumnInfo[] columns=null;
 		protected internal ResultInfoReader tableSource;
 		protected internal bool singleRowResult=false;

@@ -16,7 +16,7 @@ namespace GoogleSheets
     protected internal ResultInfoReader DataClient;
     protected internal string TargetTableName;
 
-    protected internal StringList2<Item> ResultRows = new StringList2<Item>();
+    protected internal GrowableList<Item> ResultRows = new GrowableList<Item>();
     protected internal EvdeFen.Sql.ColumnInfo[] Columns = null;
 
     protected internal bool ReportSingleRow = false;

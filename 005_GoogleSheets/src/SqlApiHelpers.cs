@@ -633,7 +633,7 @@ namespace GoogleSheets
 			{
 				return null;
 			}
-			StringList2<SqlExpression> pending = new StringList2<SqlExpression>();
+			GrowableList<SqlExpression> pending = new GrowableList<SqlExpression>();
 			pending.Add(condition);
 			ExpressionList<SqlExpression> values = new ExpressionList<SqlExpression>();
 			while (pending.m() > 0)
@@ -672,7 +672,7 @@ namespace GoogleSheets
 			{
 				return null;
 			}
-			StringList2<SqlExpression> pending = new StringList2<SqlExpression>();
+			GrowableList<SqlExpression> pending = new GrowableList<SqlExpression>();
 			pending.Add(condition);
 			while (pending.m() > 0)
 			{
@@ -2214,7 +2214,7 @@ namespace GoogleSheets
 				}
 			}
 		}
-		public static void WriteResultInfo(ColumnInfo[] columns, ResultInfoReader writer, StringList2<Item> results, IRequestContext context, string nextTable)
+		public static void WriteResultInfo(ColumnInfo[] columns, ResultInfoReader writer, GrowableList<Item> results, IRequestContext context, string nextTable)
 		{
 			// With no columns, a single id column is used so the result table always has at least
 			// one column.

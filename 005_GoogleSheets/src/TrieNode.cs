@@ -14,6 +14,6 @@ namespace GoogleSheets
 
 		private KeyIndexMap<string, int> childIndex = new KeyIndexMap<string, int>();
 
-		private StringList2<TrieEntry> entries = new StringList2<TrieEntry>();
+		private GrowableList<TrieEntry> entries = new GrowableList<TrieEntry>();
 	}
 }

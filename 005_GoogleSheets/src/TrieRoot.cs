@@ -14,6 +14,6 @@ namespace GoogleSheets
 
 		private KeyIndexMap<string, int> nodeIndex = new KeyIndexMap<string, int>();
 
-		private StringList2<TrieNode> nodes = new StringList2<TrieNode>();
+		private GrowableList<TrieNode> nodes = new GrowableList<TrieNode>();
 	}
 }

@@ -26,7 +26,7 @@ namespace GoogleSheets
 
 		/// <summary>tracking sequences for rowkeys. </summary>
 		private PathStack sequenceTracker;
-		private KeyIndexMap<string, StringList2<string>> hashSets;
+		private KeyIndexMap<string, GrowableList<string>> hashSets;
 		private JsonObjectMap pendingKeys;
 
 		/// <summary>handling continuations, do not reset schemas, cache hashsets. </summary>
@@ -36,8 +36,8 @@ namespace GoogleSheets
 
 		/// <summary>list of lists when flattening internal lists. </summary>
 		private OpenElement openList;
-		private StringList2<string> attributeNames;
-		private StringList2<string> attributeValues;
+		private GrowableList<string> attributeNames;
+		private GrowableList<string> attributeValues;
 
 		/// <summary>Create an XmlStreamIndexed that will send records to the given <see cref="IRequestContext" /> filter.  </summary>
 		public XmlStreamIndexed(IRequestContext context) : base(context)
@@ -53,7 +53,7 @@ namespace GoogleSheets
 			this.hasBracketSuffix = false;
 
 			this.sequenceTracker = new PathStack();
-			this.hashSets = new KeyIndexMap<string, StringList2<string>>();
+			this.hashSets = new KeyIndexMap<string, GrowableList<string>>();
 
 			this.pendingKeys = null;
 			this.trackHashSets = false;
@@ -61,8 +61,8 @@ namespace GoogleSheets
 			this.nestedListRoots = new KeyIndexMap<string, string>();
 			this.openList = null;
 
-			this.attributeNames = new StringList2<string>();
-			this.attributeValues = new StringList2<string>();
+			this.attributeNames = new GrowableList<string>();
+			this.attributeValues = new GrowableList<string>();
 		}
 
 		public override void ResetValueMap(ExpressionList<string> columns)
@@ -302,7 +302,7 @@ namespace GoogleSheets
 						}
 						else
 						{
-							StringList2<string> list = new StringList2<string>();
+							GrowableList<string> list = new GrowableList<string>();
 							list.Add(this.sequenceTracker.m());
 							this.hashSets.R(this.sequenceTracker.O(), list);
 						}
@@ -324,7 +324,7 @@ namespace GoogleSheets
 					{
 						if (this.nestedListRoots.ContainsKey(this.openList.y()))
 						{
-							StringList2<string> list = new StringList2<string>();
+							GrowableList<string> list = new GrowableList<string>();
 							list.Add(this.openList.ToString());
 							this.hashSets.R(this.openList.y(), list);
 						}
@@ -385,7 +385,7 @@ namespace GoogleSheets
 			while (keys.HS())
 			{
 				string key = (string)keys.HQ();
-				StringList2<string> values = this.hashSets.m(key);
+				GrowableList<string> values = this.hashSets.m(key);
 				TextBuilder builder = new TextBuilder();
 				foreach (string value in values)
 				{
@@ -460,7 +460,7 @@ namespace GoogleSheets
 
 					if (!this.openList.y().Equals(childPath) && this.hashSets.ContainsKey(this.openList.y()))
 					{ // finalize
-						StringList2<string> values = this.hashSets.m(this.openList.y());
+						GrowableList<string> values = this.hashSets.m(this.openList.y());
 						TextBuilder builder = new TextBuilder();
 						foreach (string value in values)
 						{
@@ -599,7 +599,7 @@ namespace GoogleSheets
 								this.j.s(name);
 								if (this.openList != null)
 								{
-									StringList2<string> list = new StringList2<string>();
+									GrowableList<string> list = new GrowableList<string>();
 									list.Add(this.openList.ToString());
 									this.hashSets.R(this.openList.y(), list);
 									this.openList.W();
@@ -826,7 +826,7 @@ namespace GoogleSheets
 				this.batchCount = 0;
 				if (this.currentTree.m())
 				{
-					StringList2<PathNode> trees = this.currentTree.t();
+					GrowableList<PathNode> trees = this.currentTree.t();
 					for (int idx = 0; idx < trees.m(); idx++)
 					{
 						this.FlattenTree(trees.K(idx));
@@ -868,7 +868,7 @@ namespace GoogleSheets
 
 			if (node.m())
 			{
-				StringList2<PathNode> children = node.t();
+				GrowableList<PathNode> children = node.t();
 				for (int idx = 0; idx < children.m(); idx++)
 				{
 					this.FlattenTree(children.K(idx));
@@ -918,7 +918,7 @@ namespace GoogleSheets
 					this.WriteAttributes(path, element);
 					if (element.K())
 					{
-						StringList2<IElement> children = element.dF();
+						GrowableList<IElement> children = element.dF();
 						foreach (IElement child in children)
 						{
 							this.FlattenPath(path + "/" + child.d(), child, indexes, counts, buffers, depth);

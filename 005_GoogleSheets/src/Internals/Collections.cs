@@ -57,9 +57,9 @@ namespace GoogleSheets {
 	/// error parser reads codes and messages side by side), y removes at an index, s inserts at an
 	/// index.
 	/// </summary>
-	public class StringList2<T> : List<T> {
-		public StringList2() { }
-		public StringList2(int capacity) : base(capacity) { }
+	public class GrowableList<T> : List<T> {
+		public GrowableList() { }
+		public GrowableList(int capacity) : base(capacity) { }
 
 		public int m() { return Count; }
 		public T K(int index) { return index < Count ? this[index] : default(T); }

@@ -150,7 +150,7 @@ namespace GoogleSheets {
 		string j();
 		TextList v();
 		bool K();
-		StringList2<IElement> dF();
+		GrowableList<IElement> dF();
 		bool R();
 		TextList I();
 		TextList h();
@@ -163,7 +163,7 @@ namespace GoogleSheets {
 		internal readonly TextList Values = new TextList();
 		internal readonly TextList Names = new TextList();
 		internal readonly TextList AttributeValues = new TextList();
-		internal readonly StringList2<IElement> Children = new StringList2<IElement>();
+		internal readonly GrowableList<IElement> Children = new GrowableList<IElement>();
 		internal bool Closed;
 
 		public CachedElement(string path, string name) {
@@ -176,7 +176,7 @@ namespace GoogleSheets {
 		public string j() { return Values.VJ(0); }
 		public TextList v() { return Values; }
 		public bool K() { return Children.Count > 0; }
-		public StringList2<IElement> dF() { return Children; }
+		public GrowableList<IElement> dF() { return Children; }
 		public bool R() { return Names.Count > 0; }
 		public TextList I() { return Names; }
 		public TextList h() { return AttributeValues; }
@@ -195,9 +195,9 @@ namespace GoogleSheets {
 
 		private readonly PathNode parent;
 		private readonly CachedElement self;
-		private readonly StringList2<IElement> elements = new StringList2<IElement>();
+		private readonly GrowableList<IElement> elements = new GrowableList<IElement>();
 		private readonly List<CachedElement> open = new List<CachedElement>();
-		private readonly StringList2<PathNode> nodes = new StringList2<PathNode>();
+		private readonly GrowableList<PathNode> nodes = new GrowableList<PathNode>();
 
 		public PathNode(bool top) : this(null, "", "") { }
 
@@ -212,7 +212,7 @@ namespace GoogleSheets {
 		public int j() { return elements.Count; }
 		public IElement p(int index) { return elements[index]; }
 		public bool m() { return nodes.Count > 0; }
-		public StringList2<PathNode> t() { return nodes; }
+		public GrowableList<PathNode> t() { return nodes; }
 
 		public PathNode h(string path, string name) {
 			PathNode node = new PathNode(this, path, name);
@@ -262,7 +262,7 @@ namespace GoogleSheets {
 			return kinds;
 		}
 
-		private static void Kinds(StringList2<IElement> list, KeyIndexMap<string, int> kinds) {
+		private static void Kinds(GrowableList<IElement> list, KeyIndexMap<string, int> kinds) {
 			Dictionary<string, int> counts = new Dictionary<string, int>();
 			foreach (IElement element in list) {
 				int count;
