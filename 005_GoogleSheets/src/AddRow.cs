@@ -30,7 +30,7 @@ if (Util.fY(feedUrl))
 throw ApiErrorFactory.j("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 
-JsonObjectMap values = new JsonObjectMap();
+ObjectMap values = new ObjectMap();
 
 string[] mapNames = context.lG().HM("map:*");
 bool allEmpty = true;

@@ -60,7 +60,7 @@ namespace GoogleSheets
 				{
 					if (!this.headerRead)
 					{
-						this.columnMap = new JsonObjectMap();
+						this.columnMap = new ObjectMap();
 						int num = 0;
 						while (num < this.currentRow.m())
 						{
@@ -99,7 +99,7 @@ namespace GoogleSheets
 
 		private GrowableList<GrowableList<object>> pendingRows;
 
-		private JsonObjectMap columnMap;
+		private ObjectMap columnMap;
 
 		private string separator;
 

@@ -24,7 +24,7 @@ namespace GoogleSheets
     /// A value of -1 means no position has been assigned.
     /// </summary>
     public int Ordinal = -1;
-    private JsonObjectMap extras = new JsonObjectMap();
+    private ObjectMap extras = new ObjectMap();
 
     #endregion //Members
 
@@ -119,9 +119,9 @@ namespace GoogleSheets
       return ordinal;
     }
 
-    public JsonObjectMap GetExtras()
+    public ObjectMap GetExtras()
     {
-      JsonObjectMap result = extras;
+      ObjectMap result = extras;
       return result;
     }
 
@@ -131,7 +131,7 @@ namespace GoogleSheets
 
       if (!hasExtras)
       {
-        extras = new JsonObjectMap();
+        extras = new ObjectMap();
       }
 
       extras.p(key, value);

@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void GetColumnCount() {
-			JsonObjectMap schemaFiles=GetSpreadsheetId();
+			ObjectMap schemaFiles=GetSpreadsheetId();
 			string schemaFile=(string)schemaFiles.O(((OperationContext)this).M.ToLower());
 			if(!Util.fY(schemaFile)) {
 				try {
@@ -95,8 +95,8 @@ namespace GoogleSheets {
 			return column;
 		}
 
-		public virtual JsonObjectMap GetSpreadsheetId() {
-			JsonObjectMap map=new JsonObjectMap();
+		public virtual ObjectMap GetSpreadsheetId() {
+			ObjectMap map=new ObjectMap();
 			return map;
 		}
 

@@ -35,7 +35,7 @@ namespace GoogleSheets
 			this.Reader.oT(response);
 			ContactEntry contact = this.ParseContact(context, "/entry");
 			string etag = context.HY("etag");
-			JsonObjectMap headers = new JsonObjectMap();
+			ObjectMap headers = new ObjectMap();
 			// With no etag the header is "*", which matches any version and overwrites changes
 			// made by others. A real etag makes the server reject a stale update.
 			if (!Util.fY(etag))

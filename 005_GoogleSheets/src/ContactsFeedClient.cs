@@ -124,7 +124,7 @@ namespace GoogleSheets {
 		/// "?" and later pairs are joined by "&amp;". Keys are used as given. With null or empty
 		/// parameters the URL is returned unchanged.
 		/// </summary>
-		protected internal String BuildQueryUrl(String url, JsonObjectMap parameters) {
+		protected internal String BuildQueryUrl(String url, ObjectMap parameters) {
 			if (parameters != null && parameters.GetCount() > 0) {
 				url += "?";
 				JsonEnumerator keys = parameters.GetKeys();
@@ -546,7 +546,7 @@ namespace GoogleSheets {
 			String authToken = GetAuthToken(context, ContactsProjection);
 			String editLink = context.GetInput("editlink");
 			String etag = context.GetInput("etag");
-			JsonObjectMap headers = new JsonObjectMap();
+			ObjectMap headers = new ObjectMap();
 			if (!Util.IsEmpty(etag)) headers.Put("If-Match", etag);
 			else headers.Put("If-Match", "*");
 			SendRequestWithHeadersVersion(GoogleServiceBase.DeleteAction, null, authToken, editLink, headers, "3.0");

@@ -131,7 +131,7 @@ namespace GoogleSheets
 					writer.u(true);
 					writer.F(false);
 					writer.dc("json");
-					JsonObjectMap aggregates = new JsonObjectMap();
+					ObjectMap aggregates = new ObjectMap();
 					for (int i = 0; i < context.Ha("aggregatexpaths"); i++)
 					{
 						aggregates.p(context.aS("aggregatexpaths", i).ToLower(), context.aS("aggregatenames", i).ToLower());
@@ -183,9 +183,9 @@ namespace GoogleSheets
 			}
 		}
 
-		private JsonObjectMap getXPathBasedOnElementMappings(IRequestContext context, string basePath)
+		private ObjectMap getXPathBasedOnElementMappings(IRequestContext context, string basePath)
 		{
-			JsonObjectMap map = new JsonObjectMap();
+			ObjectMap map = new ObjectMap();
 			for (int i = 0; i < context.Ha("elementmap:path"); i++)
 			{
 				map.p(basePath + "/" + context.aS("elementmap:path", i),

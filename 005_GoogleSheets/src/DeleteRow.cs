@@ -23,7 +23,7 @@ throw ApiErrorFactory.j("DeleteRowException", "The specified spreadsheet or work
 }
 else throw ApiErrorFactory.j("DeleteRowException", "You must specify (a) rowlink; (b) row and Id; or (c) row, name, and sheetname.", new object[] {});
 
-JsonObjectMap headers = new JsonObjectMap();
+ObjectMap headers = new ObjectMap();
 // With no etag, If-Match "*" deletes whatever version is current; when an etag is given, the
 // delete happens only if the row is unchanged.
 if(Util.fY(context.HY("etag")))

@@ -51,7 +51,7 @@ int lastSlash = worksheetUrl.LastIndexOf('/');
 
 worksheetUrl = StringHelper.Substring(worksheetUrl,0,lastSlash) + "/private/full" + StringHelper.Substring(worksheetUrl,lastSlash,worksheetUrl.Length);
 
-JsonObjectMap headers = new JsonObjectMap();
+ObjectMap headers = new ObjectMap();
 if(Util.fY(context.HY("etag")))
 	headers.p("If-Match", "*");
 else

@@ -36,7 +36,7 @@ namespace GoogleSheets{
 			string etag = context.GetInput("etag");
 			string response = null;
 			try {
-				JsonObjectMap headers = new JsonObjectMap();
+				ObjectMap headers = new ObjectMap();
 				// If the etag is stale, the server rejects the update and the exception below
 				// surfaces. No retry is attempted.
 				headers.Add("If-Match", etag);

@@ -103,7 +103,7 @@ namespace GoogleSheets{
 			}
 			// Query string added only after the folder path is complete.
 			url = url + "?convert=" + convert;
-			JsonObjectMap headers = new JsonObjectMap();
+			ObjectMap headers = new ObjectMap();
 			headers.Add("Slug", name);
 			headers.Add("X-Upload-Content-Type", contentType);
 			// This response only supplies the Location header. The outputs below are parsed from

@@ -19,7 +19,7 @@ namespace GoogleSheets
 			bool isfolder;
 			string d;
 			string response;
-			JsonObjectMap param;
+			ObjectMap param;
 			if(Util.s())
 			{
 				Util.OU(l, null);
@@ -51,7 +51,7 @@ namespace GoogleSheets
 			response = null;
 			try
 			{
-				param = new JsonObjectMap();
+				param = new ObjectMap();
 				// With no etag the If-Match header is "*", which matches any version; a given etag
 				// limits the delete to that version.
 				if(Util.fY(l.HY("etag")))

@@ -16,7 +16,7 @@ namespace GoogleSheets
 			string response = null;
 			try
 			{
-				JsonObjectMap headers = new JsonObjectMap();
+				ObjectMap headers = new ObjectMap();
 				if (!Util.fY(context.HY("etag")))
 				{
 					headers.p("If-Match", context.HY("etag"));

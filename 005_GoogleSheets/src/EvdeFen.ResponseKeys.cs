@@ -325,7 +325,7 @@ namespace GoogleSheets
           }
 
           //This particular column does not exist, so create it.
-          JsonObjectMap extraInfo = new JsonObjectMap();
+          ObjectMap extraInfo = new ObjectMap();
           // The stored ordinal is the column letter's number plus 1, matching the 1-based ordinals
           // that GetColumnOrdinal reads back.
           extraInfo.p("ordinal", "" + ((A1Range.ToColumnNumber(columnName) + 1)));

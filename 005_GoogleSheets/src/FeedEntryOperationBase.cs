@@ -23,7 +23,7 @@ namespace GoogleSheets
 		/// </summary>
 		protected internal void WriteFeedOutputs(IRequestContext context, string title, string description, string response)
 		{
-			JsonObjectMap feedValues = new JsonObjectMap();
+			ObjectMap feedValues = new ObjectMap();
 			if (Util.fY(title))
 			{
 				title = "Google Data Entry";
@@ -42,7 +42,7 @@ namespace GoogleSheets
 			}
 			if (isEntry)
 			{
-				JsonObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
+				ObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
 				JsonEnumerator enumerator = attributes.F();
 				while (enumerator.HS())
 				{
@@ -68,7 +68,7 @@ namespace GoogleSheets
 					if (this.DataRequest.GetCurrentContent().ToLower().Equals("entry"))
 					{
 						entryCount++;
-						JsonObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
+						ObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
 						JsonEnumerator attributeEnumerator = entryAttributes.F();
 						while (attributeEnumerator.HS())
 						{
@@ -107,7 +107,7 @@ namespace GoogleSheets
 			}
 		}
 
-		protected internal void WriteEntryList(IRequestContext context, ObjectList paths, string prefix, JsonObjectMap feedValues)
+		protected internal void WriteEntryList(IRequestContext context, ObjectList paths, string prefix, ObjectMap feedValues)
 		{
 			for (int i = 0; i < paths.R(); i++)
 			{
@@ -120,7 +120,7 @@ namespace GoogleSheets
 		/// after the parent's element name. Elements with text give "name#" values. Links give
 		/// "&lt;rel&gt;link" with the href.
 		/// </summary>
-		protected internal void WriteEntryField(IRequestContext context, string path, string prefix, JsonObjectMap feedValues)
+		protected internal void WriteEntryField(IRequestContext context, string path, string prefix, ObjectMap feedValues)
 		{
 			this.DataRequest.SetCurrentPath(path);
 			string name = this.DataRequest.GetCurrentContent();
@@ -153,7 +153,7 @@ namespace GoogleSheets
 				}
 				else if (name.Equals("link"))
 				{
-					JsonObjectMap attributes = this.DataRequest.ReadAttributes(path);
+					ObjectMap attributes = this.DataRequest.ReadAttributes(path);
 
 					if (attributes.ContainsKey("rel"))
 					{
@@ -198,9 +198,9 @@ namespace GoogleSheets
 			}
 		}
 
-		protected internal void WriteLinkValues(IRequestContext context, string path, string name, JsonObjectMap feedValues)
+		protected internal void WriteLinkValues(IRequestContext context, string path, string name, ObjectMap feedValues)
 		{
-			JsonObjectMap attributes = this.DataRequest.ReadAttributes(path);
+			ObjectMap attributes = this.DataRequest.ReadAttributes(path);
 			JsonEnumerator enumerator = attributes.F();
 			while (enumerator.HS())
 			{

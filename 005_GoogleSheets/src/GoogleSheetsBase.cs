@@ -121,7 +121,7 @@ return editLink;
 /// Each map key becomes a gsx element name. The list feed matches these names against the
 /// worksheet's header row, so keys have to be header names as the list feed spells them.
 /// </summary>
-public string BuildRowEntryXml(JsonObjectMap values){
+public string BuildRowEntryXml(ObjectMap values){
 
 TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
@@ -174,7 +174,7 @@ builder.bH(Util.fD(feedUrl));
 
 builder.bH("</id>");
 for(int index=0; index<cells.R();index++){
-	JsonObjectMap cell = (JsonObjectMap)cells.s(index);
+	ObjectMap cell = (ObjectMap)cells.s(index);
 	string row = (string)cell.O("row");
 	string column = (string)cell.O("col");
 	string value = (string)cell.O("value");

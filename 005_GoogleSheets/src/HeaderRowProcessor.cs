@@ -21,16 +21,16 @@ namespace GoogleSheets
 		/// </summary>
 		private bool pushesHeader;
 
-		private JsonObjectMap columnMap;
-		private JsonObjectMap nameCounts;
+		private ObjectMap columnMap;
+		private ObjectMap nameCounts;
 		private bool respectCase;
 
 		public override void Initialize(IRequestContext a)
 		{
 			headerEnabled = Util.Ys(a.HY("header"), false);
 			this.pushDummy = Util.Ys(a.HY("transform:pushdummy"), false);
-			columnMap = new JsonObjectMap();
-			nameCounts = new JsonObjectMap();
+			columnMap = new ObjectMap();
+			nameCounts = new ObjectMap();
 			hasIndexedColumns = false;
 			this.respectCase = Util.Ys(a.HY("transform:respectcase"), false);
 		}

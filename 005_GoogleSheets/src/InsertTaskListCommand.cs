@@ -27,7 +27,7 @@ namespace GoogleSheets
          
          // The body holds only the title. The id, updated time and other fields shown in Describe
          // come back in the response.
-         JsonObjectMap body = new JsonObjectMap();
+         ObjectMap body = new ObjectMap();
          body.p((object)"title", (object)title);
          
          String json = SerializeJson(body);

@@ -20,7 +20,7 @@ namespace GoogleSheets
             string previous;
 
             string title;
-            JsonObjectMap task;
+            ObjectMap task;
             
             string notes;
             string due;
@@ -79,7 +79,7 @@ namespace GoogleSheets
             
             // Only title, and notes and due when set, go into the body; empty inputs are left out
             // rather than sent as "".
-            task = new JsonObjectMap();
+            task = new ObjectMap();
             task.p((object)"title", (object)title);
 
             notes = context.HY("notes");

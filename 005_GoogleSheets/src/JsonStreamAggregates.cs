@@ -15,7 +15,7 @@ namespace GoogleSheets
         /// @exclude @hide @nodoc
         private bool trackFields = false;
         /// @exclude @hide @nodoc
-        private JsonObjectMap pendingFields = null;
+        private ObjectMap pendingFields = null;
         /// @exclude @hide @nodoc
         private JsonScopeStack scopes = new JsonScopeStack();
         /// @exclude @hide @nodoc
@@ -30,7 +30,7 @@ namespace GoogleSheets
         }
 
         /// @exclude @hide @nodoc
-        public override void Initialize(JsonObjectMap e)
+        public override void Initialize(ObjectMap e)
         {
             base.Initialize(e);
             JsonEnumerator k;
@@ -39,7 +39,7 @@ namespace GoogleSheets
             {
                 // pendingFields holds every mapped key not yet seen; once all have been emitted,
                 // tracking is switched off.
-                pendingFields = new JsonObjectMap(akn.A());
+                pendingFields = new ObjectMap(akn.A());
                 for (k = akn.F(); k.HS(); )
                 {
                     pendingFields.p(k.HQ(), "");

@@ -39,7 +39,7 @@ namespace GoogleSheets
         }
 
         /// @exclude @hide @nodoc
-        public override void Initialize(JsonObjectMap e)
+        public override void Initialize(ObjectMap e)
         {
             // This stream builds its columns from the data, so an element map is refused.
             throw new ApiException("JsonStreamFlatten", "ElementMap is not available here.  Please use JsonStream, JsonStreamIndexed or JsonStreamAggregates");

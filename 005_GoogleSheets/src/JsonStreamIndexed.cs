@@ -47,7 +47,7 @@ namespace GoogleSheets
         }
 
         /// @exclude @hide @nodoc
-        public override void Initialize(JsonObjectMap e)
+        public override void Initialize(ObjectMap e)
         {
             // The base call must run first so the element map akn is filled before its keys are
             // scanned below.

@@ -23,7 +23,7 @@ namespace GoogleSheets
       agt=context;
       authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
 
-      JsonObjectMap queryParams=new JsonObjectMap();
+      ObjectMap queryParams=new ObjectMap();
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty, so an omitted input leaves the
       // service default in place.

@@ -34,7 +34,7 @@ namespace GoogleSheets
         feedUrl=ContactsFeedClient.GetContactsFeedUrl(context.HY("domain"));
       }
 
-      JsonObjectMap queryParams=new JsonObjectMap();
+      ObjectMap queryParams=new ObjectMap();
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
       // BoolParser.W and are sent as text.

@@ -10,7 +10,7 @@ namespace GoogleSheets
         protected internal bool hasHeader;
         protected internal bool isColumnOrientation;
         public string primaryKey;
-        protected internal JsonObjectMap values;
+        protected internal ObjectMap values;
         protected internal bool respectCase;
 
 
@@ -19,7 +19,7 @@ namespace GoogleSheets
             isColumnOrientation = Util.YP(olEContext.HY("Orientation"), "columns");
             primaryKey = Util.YI(olEContext.HY("PrimaryKey"), "id");
             respectCase = Util.Ys(olEContext.HY("transform:respectcase"), false);
-            values = new JsonObjectMap();
+            values = new ObjectMap();
         }
         public override void ProcessRow(Item ojDXRow) {
             int counter;

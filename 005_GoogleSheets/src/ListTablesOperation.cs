@@ -475,7 +475,7 @@ namespace GoogleSheets {
 		/// Names are compared case-insensitively. A second "Sales" becomes "Sales1" and a third
 		/// "Sales2"; each emitted name is also recorded with count 0.
 		/// </summary>
-		private string GetUniqueTableName(string name, JsonObjectMap counts, bool simplify)
+		private string GetUniqueTableName(string name, ObjectMap counts, bool simplify)
 		{
 			if (simplify)
 			{
@@ -538,7 +538,7 @@ namespace GoogleSheets {
 		}
 
 		private ObjectList foundSpreadsheets = new ObjectList();
-		private JsonObjectMap tableNameCounts = new JsonObjectMap();
+		private ObjectMap tableNameCounts = new ObjectMap();
 		private ExpressionList<string> folderIds = new ExpressionList<string>();
 		private ExpressionList<string> folderNames = new ExpressionList<string>();
 		private ExpressionList<string> spreadsheetNames = new ExpressionList<string>();

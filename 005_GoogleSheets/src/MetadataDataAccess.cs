@@ -39,7 +39,7 @@ namespace GoogleSheets
         /// Maps lower-cased sys_tablesviews column names to their position. It is filled in
         /// Sys_TablesViews and read by GetTablesViews.
         /// </summary>
-        private static JsonObjectMap tablesViewsColumnIndex;
+        private static ObjectMap tablesViewsColumnIndex;
 
         /// <summary>
         /// Custom column specs are parsed from configuration once per process. Later configuration
@@ -1412,7 +1412,7 @@ namespace GoogleSheets
                         }
                     }
 
-                    tablesViewsColumnIndex = new JsonObjectMap();
+                    tablesViewsColumnIndex = new ObjectMap();
                     // The loop stops at ordinal, which counts every column added above, custom
                     // ones included.
                     for (int i = 0; i < ordinal; i++)
@@ -1560,7 +1560,7 @@ namespace GoogleSheets
             columns.Add(ColumnFactory.Create(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
             columns.Add(ColumnFactory.Create(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
             columns.Add(ColumnFactory.Create(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-            JsonObjectMap extraInfo = new JsonObjectMap();
+            ObjectMap extraInfo = new ObjectMap();
             extraInfo.Put("IsPseudoColumn", "true");
             // Only this column carries IsPseudoColumn extra info, which marks it as a pseudo
             // column of the metadata table itself.

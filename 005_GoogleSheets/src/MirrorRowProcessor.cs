@@ -8,7 +8,7 @@ namespace GoogleSheets
 	/// </summary>
 	internal class MirrorRowProcessor : RowProcessor
 	{
-		private JsonObjectMap mirrorMap;
+		private ObjectMap mirrorMap;
 		private IRequestContext context;
 		private bool mapped;
 		private string tableName;
@@ -18,7 +18,7 @@ namespace GoogleSheets
 			this.tableName = a.HY("transform:tableName");
 			this.columns = SqlApiHelpers.GetColumnSet(a, this.tableName);
 			this.context = a;
-			this.mirrorMap = new JsonObjectMap();
+			this.mirrorMap = new ObjectMap();
 			this.mapped = false;
 		}
 
@@ -30,11 +30,11 @@ namespace GoogleSheets
 			// same layout.
 			if (!mapped)
 			{
-				SqlApiHelpers.MapResultColumns((JsonObjectMap)a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
+				SqlApiHelpers.MapResultColumns((ObjectMap)a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
 				mapped = true;
 			}
 
-			SqlApiHelpers.CopyMatchedValues((JsonObjectMap)a.Ha(), (ObjectList)a.HY(), mirrorMap);
+			SqlApiHelpers.CopyMatchedValues((ObjectMap)a.Ha(), (ObjectList)a.HY(), mirrorMap);
 		}
 	}
 }

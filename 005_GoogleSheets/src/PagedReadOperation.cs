@@ -6,8 +6,8 @@ namespace GoogleSheets {
 	/// on.
 	/// </summary>
 	internal abstract class PagedReadOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
-		protected internal JsonObjectMap currentRow=null;
-		protected internal JsonObjectMap request=new JsonObjectMap();
+		protected internal ObjectMap currentRow=null;
+		protected internal ObjectMap request=new ObjectMap();
 		protected internal PageProvider pageProvider;
 		protected internal int rowCount=0;
 		protected internal int defaultPageSize;
@@ -125,7 +125,7 @@ namespace GoogleSheets {
 			rowCount++;
 			if(currentRow==null) {
 				// Only the first row is kept in currentRow.
-				currentRow=(JsonObjectMap)(object)row.Ha();
+				currentRow=(ObjectMap)(object)row.Ha();
 			}
 			OnRowStart(row);
 			OnRowRead(row);

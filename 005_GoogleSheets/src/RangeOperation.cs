@@ -8,7 +8,7 @@ namespace GoogleSheets {
   internal class RangeOperation : GoogleSheetsBase, IApiMethod, IEntryListener, IResponseHandler, ICallbackHandler {
 
     // global fields used throughout
-    protected internal JsonObjectMap CellRegistry = new JsonObjectMap();
+    protected internal ObjectMap CellRegistry = new ObjectMap();
     protected internal bool ShowFormula = false;
     protected internal bool HasRowFilter = false;
     /// <summary>
@@ -153,7 +153,7 @@ namespace GoogleSheets {
       // The writer calls back into this class for each "/feed/entry/" element, which is how
       // ProcessCellEntry fills CellRegistry while the response streams in.
       atomWriter.n(this); // our own implementation for feeds
-      atomWriter.h((JsonObjectMap)null, "/feed/entry/", true);
+      atomWriter.h((ObjectMap)null, "/feed/entry/", true);
       atomWriter.K(true);
 
       responseBuffer = new Utf8ByteBuffer();

@@ -110,7 +110,7 @@ namespace GoogleSheets
             string newName = context.HY("newName");
             string xml = BuildWorksheetXml(newName, rowCount, colCount);
 
-            JsonObjectMap headers = new JsonObjectMap();
+            ObjectMap headers = new ObjectMap();
             headers.p("If-Match", "*");
 
             // Send the rename request

@@ -79,7 +79,7 @@ namespace GoogleSheets
 			{
 				if (this.columnMap == null)
 				{
-					this.columnMap = new JsonObjectMap();
+					this.columnMap = new ObjectMap();
 					int num = 0;
 					IEnumerator enumerator = this.values.GetEnumerator();
 					try
@@ -135,7 +135,7 @@ namespace GoogleSheets
 
 		private IRequestContext context;
 
-		private JsonObjectMap columnMap;
+		private ObjectMap columnMap;
 
 		private ObjectList values;
 

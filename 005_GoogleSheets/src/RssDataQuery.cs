@@ -164,7 +164,7 @@ internal class RssDataQuery
     /// </summary>
     public ObjectList SelectPaths(String path, String name)
     {
-        JsonObjectMap counters = new JsonObjectMap();
+        ObjectMap counters = new ObjectMap();
         ObjectList result = new ObjectList();
         String current = path;
         int position;
@@ -279,7 +279,7 @@ internal class RssDataQuery
             for (int index = 0 ; index < paths.R(); index++)
             {
                 String current = (String)paths.I(index);
-                JsonObjectMap record = new JsonObjectMap();
+                ObjectMap record = new ObjectMap();
                 if (attributePaths != null)
                 {
                     for (int attribute = 0 ; attribute < attributePaths.Length; attribute++)
@@ -380,23 +380,23 @@ internal class RssDataQuery
     /// Maps each attribute name to its value at the given path; a later attribute with the same
     /// name overwrites an earlier one.
     /// </summary>
-    public JsonObjectMap ReadAttributes(String path)
+    public ObjectMap ReadAttributes(String path)
     {
-        JsonObjectMap attributes = new JsonObjectMap();
+        ObjectMap attributes = new ObjectMap();
         SetCurrentPath(path);
         int count = this.GetNodeCount();
         for (int index = 0 ; index < count; index++)
         {
             attributes.p(GetNodeName(index), GetNodeContent(index));
         }
-        JsonObjectMap result = attributes;
+        ObjectMap result = attributes;
         return result;
     }
     /// <summary>
     /// Walks descendants recursively, joining parent names with "_", so "author" holding "name"
     /// gives the key "author_name" before mapping.
     /// </summary>
-    private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, JsonObjectMap record)
+    private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, ObjectMap record)
     {
         String prefix = "";
         if (!Util.fY(parentName))
@@ -448,7 +448,7 @@ internal class RssDataQuery
     /// expression without "/" reads attributes of the current node; otherwise it is resolved
     /// relative to the path and may name a child element or end in an attribute.
     /// </summary>
-    private bool CollectAttribute(String path, String expression, bool raw, int position, JsonObjectMap record)
+    private bool CollectAttribute(String path, String expression, bool raw, int position, ObjectMap record)
     {
         ObjectList matches = null;
         String relativePath = expression;
@@ -748,7 +748,7 @@ internal class RssDataQuery
             ObjectList records = ReadRecords(basePath);
             for (int index = 0 ; index < records.R(); index++)
             {
-                JsonObjectMap record = (JsonObjectMap)records.s(index);
+                ObjectMap record = (ObjectMap)records.s(index);
                 // A repeated filter attribute holds a list, and a list never equals the expected
                 // string.
                 if (record.ContainsKey(name) && record.O(name).Equals((Object)expected))
@@ -801,7 +801,7 @@ internal class RssDataQuery
         }
         for (int count = matches.R(), index = 0 ; index < count; index++)
         {
-            JsonObjectMap record = (JsonObjectMap)matches.s(index);
+            ObjectMap record = (ObjectMap)matches.s(index);
             JsonEnumerator keys = record.F();
             while (keys.HS())
             {
@@ -847,7 +847,7 @@ internal class RssDataQuery
         }
         String[] patterns = new String[1];
         patterns[0] = "map:*";
-        JsonObjectMap mappings = LoadNamespaceValues(context, patterns);
+        ObjectMap mappings = LoadNamespaceValues(context, patterns);
         JsonEnumerator keys = mappings.F();
         while (keys.HS())
         {
@@ -866,9 +866,9 @@ internal class RssDataQuery
     /// Collects every setting name matching each pattern together with its value; later duplicates
     /// overwrite earlier ones.
     /// </summary>
-    public static JsonObjectMap LoadNamespaceValues(IRequestContext context, String[] patterns)
+    public static ObjectMap LoadNamespaceValues(IRequestContext context, String[] patterns)
     {
-        JsonObjectMap values = new JsonObjectMap();
+        ObjectMap values = new ObjectMap();
         for (int pattern = 0 ; pattern < patterns.Length; pattern++)
         {
             String[] names = context.lG().HM(patterns[pattern]);
@@ -879,7 +879,7 @@ internal class RssDataQuery
                 values.p(name, value);
             }
         }
-        JsonObjectMap result = values;
+        ObjectMap result = values;
         return result;
     }
     /// <summary>
@@ -924,7 +924,7 @@ internal class RssDataQuery
                 ObjectList records = ReadRecords(basePath);
                 for (int index = 0 ; index < records.R(); index++)
                 {
-                    JsonObjectMap record = (JsonObjectMap)records.s(index);
+                    ObjectMap record = (ObjectMap)records.s(index);
                     if (record.ContainsKey(filterName))
                     {
                         bool matched = false;

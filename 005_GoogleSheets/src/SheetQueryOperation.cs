@@ -139,7 +139,7 @@ namespace GoogleSheets
             feedClient.d(true);
 
             // Prepare DataDictionary for the XReader control
-            JsonObjectMap map = new JsonObjectMap();
+            ObjectMap map = new ObjectMap();
             if (Util.fY(context.HY("rowid")))
             {
                 // parent element will be <feed>

@@ -220,9 +220,9 @@ namespace GoogleSheets
 		/// The first occurrence of a key wins and later duplicates are ignored. A key with no value
 		/// is stored as an empty string. Rows with a null key are skipped.
 		/// </summary>
-		public static JsonObjectMap ParseKeyValues(string input)
+		public static ObjectMap ParseKeyValues(string input)
 		{
-			JsonObjectMap map = new JsonObjectMap();
+			ObjectMap map = new ObjectMap();
 			ConnectionInfoParser parser = new ConnectionInfoParser(input);
 			LicenseRecord row;
 			while ((row = parser.F()) != null)
@@ -233,7 +233,7 @@ namespace GoogleSheets
 					map.p(row.N, (row.m == null) ? "" : row.m);
 				}
 			}
-			JsonObjectMap result = map;
+			ObjectMap result = map;
 			return result;
 		}
 		public static void CopyConnectionSettings(Item request, IDataConnection connection)
@@ -2082,7 +2082,7 @@ namespace GoogleSheets
 			result = num;
 			return result;
 		}
-		public static void CopyMatchedValues(JsonObjectMap columnIndexes, ObjectList row, JsonObjectMap values)
+		public static void CopyMatchedValues(ObjectMap columnIndexes, ObjectList row, ObjectMap values)
 		{
 			// The row is padded with nulls up to the number of known columns, but only when there
 			// are values to copy.
@@ -2141,11 +2141,11 @@ namespace GoogleSheets
 				context.aM(new ConnectionIdEvent(), request);
 			}
 		}
-		public static void MapColumnAliases(JsonObjectMap columnIndexes, ColumnSet columns, string extraInfoName)
+		public static void MapColumnAliases(ObjectMap columnIndexes, ColumnSet columns, string extraInfoName)
 		{
 			SqlApiHelpers.MapColumnNames(columnIndexes, columns, extraInfoName, true);
 		}
-		public static void MapColumnNames(JsonObjectMap columnIndexes, ColumnSet columns, string extraInfoName, bool lowerCase)
+		public static void MapColumnNames(ObjectMap columnIndexes, ColumnSet columns, string extraInfoName, bool lowerCase)
 		{
 			KeyIndexMap<string, int> pending = new KeyIndexMap<string, int>();
 			ExpressionList<int> usedIndexes = new ExpressionList<int>();
@@ -2194,7 +2194,7 @@ namespace GoogleSheets
 				columnIndexes.p(text2, num2);
 			}
 		}
-		public static void MapResultColumns(JsonObjectMap columnIndexes, ColumnSet columns, Item input, JsonObjectMap values, string extraInfoName)
+		public static void MapResultColumns(ObjectMap columnIndexes, ColumnSet columns, Item input, ObjectMap values, string extraInfoName)
 		{
 			// New columns get indexes after the existing ones. For example, with 3 existing keys
 			// the first added column gets index 3.
@@ -2390,7 +2390,7 @@ namespace GoogleSheets
 			parser.u(separator);
 			LicenseRecord row = parser.F();
 			ExpressionList<string> defaultColumns = new ExpressionList<string>();
-			JsonObjectMap tableColumns = new JsonObjectMap();
+			ObjectMap tableColumns = new ObjectMap();
 			SqlBuilder sqlBuilder = SqlBuilder.CreateBuilder();
 			// Entries without a value are default columns. Entries with a value map a table name,
 			// with one or three parts, to its columns.

@@ -115,11 +115,11 @@ internal class CurrentTimestampFunction : FunctionBase, IFunction // Current_tim
 
 internal class DateAddFunction : FunctionBase, IFunction // DateAdd() - done.
 {
-    private static JsonObjectMap datePartIds;
+    private static ObjectMap datePartIds;
 
     static DateAddFunction()
     {
-        datePartIds = new JsonObjectMap();
+        datePartIds = new ObjectMap();
         datePartIds.p("year",         0);
         datePartIds.p("yy",           0);
         datePartIds.p("yyyy",         0);
@@ -251,11 +251,11 @@ internal class DateAddFunction : FunctionBase, IFunction // DateAdd() - done.
 
 internal class DateDiffFunction : FunctionBase, IFunction // DateDiff() - done.
 {
-    private static JsonObjectMap datePartIds;
+    private static ObjectMap datePartIds;
 
     static DateDiffFunction()
     {
-        datePartIds = new JsonObjectMap();
+        datePartIds = new ObjectMap();
         datePartIds.p("year",         0);
         datePartIds.p("yy",           0);
         datePartIds.p("yyyy",         0);
@@ -402,11 +402,11 @@ internal class DateFromPartsFunction : FunctionBase, IFunction // DateFromParts(
 
 internal class DateNameFunction : FunctionBase, IFunction // DateName() - done.
 {
-    private static JsonObjectMap datePartIds;
+    private static ObjectMap datePartIds;
 
     static DateNameFunction()
     {
-        datePartIds = new JsonObjectMap();
+        datePartIds = new ObjectMap();
         datePartIds.p("year",         0);
         datePartIds.p("yy",           0);
         datePartIds.p("yyyy",         0);
@@ -534,11 +534,11 @@ internal class DateNameFunction : FunctionBase, IFunction // DateName() - done.
 
 internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
 {
-    private static JsonObjectMap datePartIds;
+    private static ObjectMap datePartIds;
 
     static DatePartFunction()
     {
-        datePartIds = new JsonObjectMap();
+        datePartIds = new ObjectMap();
         datePartIds.p("year",         0);
         datePartIds.p("yy",           0);
         datePartIds.p("yyyy",         0);

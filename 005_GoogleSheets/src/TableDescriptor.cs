@@ -8,7 +8,7 @@ namespace GoogleSheets {
 		private string tableName;
 		private string description;
 		private string schemaName;
-		private JsonObjectMap properties;
+		private ObjectMap properties;
 		public string TableName() {
 			return tableName;
 		}
@@ -21,7 +21,7 @@ namespace GoogleSheets {
 			return schemaName;
 		}
 
-		public JsonObjectMap Properties() {
+		public ObjectMap Properties() {
 			return properties;
 		}
 	}

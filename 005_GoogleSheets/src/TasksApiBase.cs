@@ -84,14 +84,14 @@ namespace GoogleSheets
 		/// Builds the request JSON. A null or empty map gives "{}"; values of any other type write
 		/// only the key and colon, leaving invalid JSON.
 		/// </summary>
-		protected internal string SerializeJson(JsonObjectMap map)
+		protected internal string SerializeJson(ObjectMap map)
         {
             TextBuilder builder;
             JsonEnumerator keys;
             string key;
             object item;
             string text;
-            JsonObjectMap childMap;
+            ObjectMap childMap;
             ObjectList list;
             int index;
             object element;
@@ -112,8 +112,8 @@ namespace GoogleSheets
                 else if (item is bool || item is int || item is double) {
                   builder.bH(item);
                 }
-                else if (item is JsonObjectMap) {
-                  childMap = (JsonObjectMap) item;
+                else if (item is ObjectMap) {
+                  childMap = (ObjectMap) item;
                   builder.bH(SerializeJson(childMap));
                 }
                 else if (item is ObjectList) {
@@ -127,8 +127,8 @@ namespace GoogleSheets
                     else if (element is bool || element is int || element is double) {
                       builder.bH(element);
                     }
-                    else if (element is JsonObjectMap) {
-                      builder.bH(SerializeJson((JsonObjectMap) element));
+                    else if (element is ObjectMap) {
+                      builder.bH(SerializeJson((ObjectMap) element));
                     }
                     // The comma is skipped after the last element, so a list of 3 items gives
                     // "[a,b,c]".

@@ -84,7 +84,7 @@ namespace GoogleSheets
             // Send the request to update the data
             try
             {
-                JsonObjectMap headers = new JsonObjectMap();
+                ObjectMap headers = new ObjectMap();
                 headers.p("If-Match", "*");
                 response = this.SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction, xml, token, editUrl, headers, "3.0");
             }

@@ -37,7 +37,7 @@ namespace GoogleSheets
       ContactGroup group=ParseGroup(context,"/entry");
 
       string etag=context.HY("etag");
-      JsonObjectMap headers=new JsonObjectMap();
+      ObjectMap headers=new ObjectMap();
       // A given etag makes the update fail if the group changed since it was read; without one,
       // "*" matches any version and the update overwrites.
       if(!Util.fY(etag))

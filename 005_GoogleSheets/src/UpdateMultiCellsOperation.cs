@@ -32,7 +32,7 @@ namespace GoogleSheets
             int maxRow = 0;
             for (int i = 0; i < columnCount; i++)
             {
-                JsonObjectMap cell = new JsonObjectMap();
+                ObjectMap cell = new ObjectMap();
                 cell.p("col", context.aS("col", i));
                 cell.p("row", context.aS("row", i));
                 cell.p("value", Util.YI(context.aS("value", i), ""));
@@ -96,7 +96,7 @@ namespace GoogleSheets
                 try
                 {
                     string worksheetXml = BuildWorksheetXml(sheetName, Util.fP(maxRow), this.ColumnCount);
-                    JsonObjectMap headers = new JsonObjectMap();
+                    ObjectMap headers = new ObjectMap();
                     headers.p("If-Match", "*");
                     string resizeResponse = this.SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction, worksheetXml, token, EditUrl, headers, "3.0");
                 }
@@ -114,7 +114,7 @@ namespace GoogleSheets
             // Send the request to update the data
             try
             {
-                JsonObjectMap headers = new JsonObjectMap();
+                ObjectMap headers = new ObjectMap();
                 headers.p("If-Match", "*");
                 response = SendRequestWithHeaders(GoogleServiceBase.InsertAction, batchXml, token, feedUrl, headers);
             }

@@ -26,7 +26,7 @@ namespace GoogleSheets
             RssDataQuery query;
             string response;
             string requestBody;
-            JsonObjectMap values;
+            ObjectMap values;
             string[] mapKeys;
             int index;
             string column;
@@ -34,7 +34,7 @@ namespace GoogleSheets
             int nodeIndex;
             string nodeName;
             string fieldName;
-            JsonObjectMap headers;
+            ObjectMap headers;
 
             // When Util.s() is true, Util.OU is called with the context before any
             // request is made.
@@ -119,7 +119,7 @@ namespace GoogleSheets
             flag = query.GetCurrentContent().ToLower().Equals("entry");
             if (!flag)
             {
-                values = new JsonObjectMap();
+                values = new ObjectMap();
                 
                 // Each key is "map:" plus a name; the key's value is the column, and Substring(4)
                 // drops "map:" to read the input holding the new value.
@@ -137,7 +137,7 @@ namespace GoogleSheets
             }
             else
             {
-                values = new JsonObjectMap();
+                values = new ObjectMap();
                 
                 mapKeys = context.lG().HM("map:*");
                 
@@ -199,7 +199,7 @@ namespace GoogleSheets
             
             try
             {
-                headers = new JsonObjectMap();
+                headers = new ObjectMap();
                 
                 // Without an etag, If-Match "*" lets the update overwrite whatever version the row
                 // holds now; with one, the update applies only to that version.

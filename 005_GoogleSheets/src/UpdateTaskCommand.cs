@@ -36,7 +36,7 @@ namespace GoogleSheets
          String due = context.HY("due");
          String status = context.HY("status");
          // Optional fields are added in the order title, notes, due, status.
-         JsonObjectMap body = new JsonObjectMap();
+         ObjectMap body = new ObjectMap();
          // Each field is left out only when it is null. An empty string is still sent, as "" for
          // that field.
          if (title != null) {

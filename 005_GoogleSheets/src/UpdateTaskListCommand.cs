@@ -29,7 +29,7 @@ namespace GoogleSheets
          // The path becomes users/@me/lists/{id}, the same path used by get and delete.
          url += id;
          String title = context.HY("title");
-         JsonObjectMap body = new JsonObjectMap();
+         ObjectMap body = new ObjectMap();
          // Only a null title is left out of the body. An empty title string is still sent as
          // "title": "".
          if (title != null) {

@@ -13,7 +13,7 @@ namespace GoogleSheets
 		private bool allowNested;
 
 		private bool hasIndexedPaths;
-		private JsonObjectMap indexedPaths;
+		private ObjectMap indexedPaths;
 
 		/// <summary>use column indexes. </summary>
 		protected internal bool hasIndexedName;
@@ -27,7 +27,7 @@ namespace GoogleSheets
 		/// <summary>tracking sequences for rowkeys. </summary>
 		private PathStack sequenceTracker;
 		private KeyIndexMap<string, GrowableList<string>> hashSets;
-		private JsonObjectMap pendingKeys;
+		private ObjectMap pendingKeys;
 
 		/// <summary>handling continuations, do not reset schemas, cache hashsets. </summary>
 		private bool trackHashSets;
@@ -97,14 +97,14 @@ namespace GoogleSheets
 			this.active = value;
 		}
 
-		public override void LoadValueMap(JsonObjectMap map)
+		public override void LoadValueMap(ObjectMap map)
 		{
 			base.LoadValueMap(map);
 			if (this.aqd)
 			{
 				// pendingKeys starts as a copy of every key in N; each is removed as its value is
 				// seen, and tracking stops once none remain.
-				this.pendingKeys = new JsonObjectMap(this.N.A());
+				this.pendingKeys = new ObjectMap(this.N.A());
 				JsonEnumerator keys = this.N.F();
 				while (keys.HS())
 				{
@@ -118,7 +118,7 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void IndexPaths(JsonObjectMap map)
+		public override void IndexPaths(ObjectMap map)
 		{
 			// indexedPaths may be null or empty; hasIndexedPaths is the guard every later lookup
 			// relies on.
@@ -725,7 +725,7 @@ namespace GoogleSheets
 		}
 
 		/// <summary>flatten </summary>
-		public override void RejectElementMap(JsonObjectMap map)
+		public override void RejectElementMap(ObjectMap map)
 		{
 			throw new ApiException("XmlStreamFlatten", "ElementMap is not available here.  Please use XmlStream, XmlStreamIndexed or XmlStreamAggregates");
 		}

@@ -115,9 +115,9 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>
-	public class JsonObjectMap : Hashtable {
-		public JsonObjectMap() { }
-		public JsonObjectMap(int capacity) : base(capacity) { }
+	public class ObjectMap : Hashtable {
+		public ObjectMap() { }
+		public ObjectMap(int capacity) : base(capacity) { }
 		public void p(object key, object value) { this[key] = value; }
 		public void Put(object key, object value) { this[key] = value; }
 		public object O(object key) { return this[key]; }

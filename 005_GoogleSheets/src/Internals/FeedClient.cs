@@ -31,7 +31,7 @@ namespace GoogleSheets {
 		private readonly IRequestContext context;
 		private IEntryListener listener;
 		private readonly StringBuilder text = new StringBuilder();
-		private readonly JsonObjectMap elementMap = new JsonObjectMap();
+		private readonly ObjectMap elementMap = new ObjectMap();
 		private readonly ExpressionList<string> repeats = new ExpressionList<string>();
 		private int rows;
 
@@ -45,13 +45,13 @@ namespace GoogleSheets {
 		public void K(bool value) { }
 
 		/// <summary>The element map and the repeat path(s) of the rows.</summary>
-		public void h(JsonObjectMap map, string repeat, bool value) { Map(map); h(repeat); }
-		public void s(JsonObjectMap map, ExpressionList<string> repeatPaths, bool value) { Map(map); q(repeatPaths); }
+		public void h(ObjectMap map, string repeat, bool value) { Map(map); h(repeat); }
+		public void s(ObjectMap map, ExpressionList<string> repeatPaths, bool value) { Map(map); q(repeatPaths); }
 		public void h(string repeat) { if (!Util.fY(repeat)) repeats.Add(repeat.TrimEnd('/')); }
 		public void q(ExpressionList<string> repeatPaths) { for (int i = 0; i < repeatPaths.GetCount(); i++) h(repeatPaths.ItemAt(i)); }
 		/// <summary>The aggregate and delimited paths: their names map as the element map's do.</summary>
-		public void s(JsonObjectMap map) { Map(map); }
-		public void X(JsonObjectMap map) { Map(map); }
+		public void s(ObjectMap map) { Map(map); }
+		public void X(ObjectMap map) { Map(map); }
 		/// <summary>The response header (the feed is read from its body alone).</summary>
 		public void C(string header) { }
 
@@ -68,7 +68,7 @@ namespace GoogleSheets {
 			Walk(document.DocumentElement, "/" + document.DocumentElement.Name);
 		}
 
-		private void Map(JsonObjectMap map) {
+		private void Map(ObjectMap map) {
 			if (map != null) foreach (System.Collections.DictionaryEntry entry in map) elementMap[entry.Key] = entry.Value;
 		}
 

@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		/// <summary>The status code, the status line and the headers (lower-case names) of the last response.</summary>
 		protected internal int StatusCode;
 		protected internal string ResponseText = "";
-		protected internal JsonObjectMap ResponseHeaders = new JsonObjectMap();
+		protected internal ObjectMap ResponseHeaders = new ObjectMap();
 
 		protected internal void SetUseSharedAuth(bool value) { useSharedAuth = value; }
 
@@ -65,13 +65,13 @@ namespace GoogleSheets {
 		protected internal string SendRequestWithVersion(string action, string body, string token, string url, string version) {
 			return SendRequestFull(action, body, token, url, null, "", null, version);
 		}
-		protected internal string SendRequestWithHeaders(string action, string body, string token, string url, JsonObjectMap headers) {
+		protected internal string SendRequestWithHeaders(string action, string body, string token, string url, ObjectMap headers) {
 			return SendRequestFull(action, body, token, url, headers, "", null, null);
 		}
-		protected internal string SendRequestWithHeadersVersion(string action, string body, string token, string url, JsonObjectMap headers, string version) {
+		protected internal string SendRequestWithHeadersVersion(string action, string body, string token, string url, ObjectMap headers, string version) {
 			return SendRequestFull(action, body, token, url, headers, "", null, version);
 		}
-		protected internal string SendRequestWithBody(string action, string body, string token, string url, JsonObjectMap headers, string version, string contentType) {
+		protected internal string SendRequestWithBody(string action, string body, string token, string url, ObjectMap headers, string version, string contentType) {
 			return SendRequestFull(action, body, token, url, headers, "", contentType, version);
 		}
 
@@ -80,7 +80,7 @@ namespace GoogleSheets {
 		/// a Bearer authorization and the GData version, and gives the response text; a status of
 		/// 400 or more throws with the response text.
 		/// </summary>
-		protected internal string SendRequestFull(string action, string body, string token, string url, JsonObjectMap headers, string localFile, string contentType, string version) {
+		protected internal string SendRequestFull(string action, string body, string token, string url, ObjectMap headers, string localFile, string contentType, string version) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
 			request.Method = action;
 			if (!Util.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
@@ -101,7 +101,7 @@ namespace GoogleSheets {
 			using (response) {
 				StatusCode = (int)response.StatusCode;
 				ResponseText = "HTTP/" + response.ProtocolVersion + " " + StatusCode + " " + response.StatusDescription;
-				ResponseHeaders = new JsonObjectMap();
+				ResponseHeaders = new ObjectMap();
 				foreach (string name in response.Headers.AllKeys) ResponseHeaders.Put(name.ToLowerInvariant(), response.Headers[name]);
 				string text;
 				using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8)) text = reader.ReadToEnd();

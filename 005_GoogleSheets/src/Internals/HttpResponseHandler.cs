@@ -83,7 +83,7 @@ namespace GoogleSheets {
 				step.ProcessRow(row);
 				if (step.HasFooter()) {
 					row.bc(new System.Collections.ArrayList());
-					row.HZ(new JsonObjectMap());
+					row.HZ(new ObjectMap());
 					return;
 				}
 			}

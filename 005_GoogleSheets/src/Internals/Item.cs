@@ -14,15 +14,15 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class Item {
 		private ObjectList values = new ObjectList();
-		private JsonObjectMap names = NewNameMap();
+		private ObjectMap names = NewNameMap();
 		private bool indexed;
 
-		private static JsonObjectMap NewNameMap() {
+		private static ObjectMap NewNameMap() {
 			return new NameMap();
 		}
 
 		/// <summary>A name map whose string keys match without regard to case.</summary>
-		private sealed class NameMap : JsonObjectMap {
+		private sealed class NameMap : ObjectMap {
 			public NameMap() : base() { }
 			protected override int GetHash(object key) { string s = key as string; return s != null ? StringComparer.OrdinalIgnoreCase.GetHashCode(s) : key.GetHashCode(); }
 			protected override bool KeyEquals(object item, object key) {
@@ -167,11 +167,11 @@ namespace GoogleSheets {
 		public ObjectList HY() { return values; }
 
 		/// <summary>The map of names to positions.</summary>
-		public JsonObjectMap Ha() { return names; }
+		public ObjectMap Ha() { return names; }
 
 		/// <summary>Takes another map of names to positions.</summary>
-		public void HZ(JsonObjectMap map) {
-			JsonObjectMap copy = NewNameMap();
+		public void HZ(ObjectMap map) {
+			ObjectMap copy = NewNameMap();
 			if (map != null) foreach (DictionaryEntry entry in map) copy[entry.Key] = entry.Value;
 			names = copy;
 		}

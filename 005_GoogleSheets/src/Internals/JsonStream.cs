@@ -34,7 +34,7 @@ namespace GoogleSheets {
 		/// <summary>The text of the current value.</summary>
 		protected internal string E;
 		/// <summary>The element map: path to column name.</summary>
-		protected internal JsonObjectMap akn = new JsonObjectMap();
+		protected internal ObjectMap akn = new ObjectMap();
 		/// <summary>The repeat paths: where rows are.</summary>
 		protected internal ExpressionList<string> akq = new ExpressionList<string>();
 		/// <summary>The element just started opens an object (akz) or an array (aky).</summary>
@@ -79,13 +79,13 @@ namespace GoogleSheets {
 		/// does not name are still kept under their own names, as the operations that map only the
 		/// document's fields read the row's (ListTablesOperation: sheetId, title).
 		/// </summary>
-		public virtual void Initialize(JsonObjectMap e) {
+		public virtual void Initialize(ObjectMap e) {
 			foreach (DictionaryEntry entry in e) akn.p(O.y((string)entry.Key), entry.Value);
 			L = akn.A() > 0;
 		}
 
 		/// <summary>Loads a map of element paths.</summary>
-		public void xl(JsonObjectMap e) { Initialize(e); }
+		public void xl(ObjectMap e) { Initialize(e); }
 
 		/// <summary>The repeat paths.</summary>
 		public void F(ExpressionList<string> e) {
@@ -437,11 +437,11 @@ namespace GoogleSheets {
 	/// values F and name positions u give. With d(true) the path of each column is kept (p).
 	/// </summary>
 	internal sealed class JsonRowBuilder {
-		private readonly Queue<KeyValuePair<ArrayList, JsonObjectMap>> done = new Queue<KeyValuePair<ArrayList, JsonObjectMap>>();
+		private readonly Queue<KeyValuePair<ArrayList, ObjectMap>> done = new Queue<KeyValuePair<ArrayList, ObjectMap>>();
 		private ArrayList values;
-		private JsonObjectMap names;
+		private ObjectMap names;
 		private ArrayList currentValues = new ArrayList();
-		private JsonObjectMap currentNames = new JsonObjectMap();
+		private ObjectMap currentNames = new ObjectMap();
 		private string path = "";
 		private bool open;
 		private bool keepPaths;
@@ -455,7 +455,7 @@ namespace GoogleSheets {
 		public void Begin(string rowPath) {
 			path = rowPath;
 			values = new ArrayList();
-			names = new JsonObjectMap();
+			names = new ObjectMap();
 			open = true;
 			foreach (KeyValuePair<string, string> outer in outerValues) Set(outer.Key, outer.Value);
 		}
@@ -468,7 +468,7 @@ namespace GoogleSheets {
 			open = false;
 			// A row without values (a blank sheet row, []) has one null value, as the column writer reads an empty row.
 			if (values.Count == 0) values.Add(null);
-			done.Enqueue(new KeyValuePair<ArrayList, JsonObjectMap>(values, names));
+			done.Enqueue(new KeyValuePair<ArrayList, ObjectMap>(values, names));
 		}
 
 		public void q(string e, string column, string value) {
@@ -502,14 +502,14 @@ namespace GoogleSheets {
 
 		public bool q() {
 			if (done.Count == 0) return false;
-			KeyValuePair<ArrayList, JsonObjectMap> row = done.Dequeue();
+			KeyValuePair<ArrayList, ObjectMap> row = done.Dequeue();
 			currentValues = row.Key;
 			currentNames = row.Value;
 			return true;
 		}
 
 		public ArrayList F() { return currentValues; }
-		public JsonObjectMap u() { return currentNames; }
+		public ObjectMap u() { return currentNames; }
 	}
 
 	/// <summary>Names made from a row path for the id columns of the indexed stream.</summary>

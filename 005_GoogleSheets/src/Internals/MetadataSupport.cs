@@ -218,9 +218,9 @@ namespace GoogleSheets {
 	/// values in those places (RowDefinition), named by a prefix (ResultRowName).
 	/// </summary>
 	internal sealed class RowDefinition {
-		public readonly JsonObjectMap Map;
+		public readonly ObjectMap Map;
 		public readonly ObjectList Values;
-		public RowDefinition(bool ignoreCase, JsonObjectMap map, ObjectList values, ObjectList extra) { Map = map; Values = values; }
+		public RowDefinition(bool ignoreCase, ObjectMap map, ObjectList values, ObjectList extra) { Map = map; Values = values; }
 	}
 
 	internal sealed class ResultRowName {
@@ -354,6 +354,6 @@ namespace GoogleSheets {
 
 	/// <summary>The count of an untyped map, as the metadata asks it.</summary>
 	internal static class MapExtensions {
-		public static int Count(this JsonObjectMap map) { return map.Count; }
+		public static int Count(this ObjectMap map) { return map.Count; }
 	}
 }

@@ -14,7 +14,7 @@ namespace GoogleSheets {
 	/// token), ad, cc and co give the access token, the refresh token and its lifetime in seconds.
 	/// </summary>
 	internal class IOAuthSettings {
-		private readonly JsonObjectMap options = new JsonObjectMap();
+		private readonly ObjectMap options = new ObjectMap();
 		private string grant;
 		internal string ClientId, ClientSecret, RedirectUri, Code, AccessToken, RefreshToken, ProxyServer;
 		internal int ProxyPort, ExpiresIn;
@@ -36,7 +36,7 @@ namespace GoogleSheets {
 			return tokens;
 		}
 
-		public JsonObjectMap ay() { return options; }
+		public ObjectMap ay() { return options; }
 		public void Ob(string value) { grant = value; }
 		public string GetGrant() { return grant; }
 		public string ad() { return AccessToken; }

@@ -16,10 +16,10 @@ namespace GoogleSheets {
 		protected internal int Mode;
 		protected internal ExpressionList<string> RepeatElements = new ExpressionList<string>();
 		protected internal ExpressionList<string> SubRepeatElements = new ExpressionList<string>();
-		protected internal JsonObjectMap ElementMap = new JsonObjectMap();
-		protected internal JsonObjectMap AggregateMap = new JsonObjectMap();
+		protected internal ObjectMap ElementMap = new ObjectMap();
+		protected internal ObjectMap AggregateMap = new ObjectMap();
 		/// <summary>The paths whose values are kept delimited (the feed readers map them as the element map).</summary>
-		protected internal JsonObjectMap DelimitedMap = new JsonObjectMap();
+		protected internal ObjectMap DelimitedMap = new ObjectMap();
 
 		protected OutputWriter() { }
 
@@ -47,7 +47,7 @@ namespace GoogleSheets {
 			Copy(settings.GetAggregatePaths(), AggregateMap);
 		}
 
-		private static void Copy(KeyIndexMap<string, string> paths, JsonObjectMap map) {
+		private static void Copy(KeyIndexMap<string, string> paths, ObjectMap map) {
 			foreach (System.Collections.Generic.KeyValuePair<string, string> path in paths) map.p(path.Key, path.Value);
 		}
 	}

@@ -12,7 +12,7 @@ namespace GoogleSheets {
 		private readonly ExpressionList<string> repeats = new ExpressionList<string>();
 		private readonly ExpressionList<string> headers = new ExpressionList<string>();
 		private readonly RowList rows = new RowList();
-		private JsonObjectMap aggregates = new JsonObjectMap();
+		private ObjectMap aggregates = new ObjectMap();
 		private JsonStreamBase stream;
 		private object reader;
 		private IPagingHandler pager;
@@ -34,14 +34,14 @@ namespace GoogleSheets {
 
 		public void X(string repeat) { if (!Util.fY(repeat)) repeats.Add(repeat); }
 		public void s(ExpressionList<string> list) { for (int i = 0; i < list.GetCount(); i++) X(list.ItemAt(i)); }
-		public void t(JsonObjectMap map) { if (map != null) aggregates = map; }
+		public void t(ObjectMap map) { if (map != null) aggregates = map; }
 		/// <summary>The delimited paths: their values are read as the element map's.</summary>
-		public void z(JsonObjectMap map) { }
+		public void z(ObjectMap map) { }
 		public void L(IPagingHandler handler) { pager = handler; }
 
 		/// <summary>The element map with the repeat path(s): the stream is set up to read.</summary>
-		public void d(JsonObjectMap map, string repeat, bool value) { X(repeat); Open(map); }
-		public void u(JsonObjectMap map, ExpressionList<string> list, bool value) { s(list); Open(map); }
+		public void d(ObjectMap map, string repeat, bool value) { X(repeat); Open(map); }
+		public void u(ObjectMap map, ExpressionList<string> list, bool value) { s(list); Open(map); }
 
 		public void p(char[] text, int offset, int count) { Stream().q(text, offset, count); }
 		public int h() { return stream == null ? 0 : stream.GetRowCount(); }
@@ -49,7 +49,7 @@ namespace GoogleSheets {
 
 		/// <summary>Reads a whole response at a path (with an element map).</summary>
 		public void A(string text, string path) { u(text, null, path, true); }
-		public void u(string text, JsonObjectMap map, string path, bool value) {
+		public void u(string text, ObjectMap map, string path, bool value) {
 			stream = null;
 			repeats.Clear();
 			X(path);
@@ -69,7 +69,7 @@ namespace GoogleSheets {
 			else c.le();
 		}
 
-		private void Open(JsonObjectMap map) {
+		private void Open(ObjectMap map) {
 			stream = aggregates.A() == 0 ? new JsonStreamBase(context) : new JsonStreamAggregates(context);
 			if (aggregates.A() > 0) stream.xl(aggregates);
 			stream.F(repeats);

@@ -30,13 +30,13 @@ namespace GoogleSheets {
 		/// <summary>The rows being built.</summary>
 		protected internal XmlRowBuilder j = new XmlRowBuilder();
 		/// <summary>The element map (path to column name) and whether one is loaded.</summary>
-		protected internal JsonObjectMap N = new JsonObjectMap();
+		protected internal ObjectMap N = new ObjectMap();
 		protected internal bool aqd;
 		/// <summary>The element map names indexed steps (U), a trailing index (t), and steps whose [0] may be left out (aql), aliased in aqm.</summary>
 		protected internal bool U, t, aql;
 		protected internal KeyIndexMap<string, string> aqm = new KeyIndexMap<string, string>();
 		/// <summary>The repeat paths; b: none given, the root element is the row.</summary>
-		protected internal JsonObjectMap l = new JsonObjectMap();
+		protected internal ObjectMap l = new ObjectMap();
 		protected internal bool b = true;
 		/// <summary>Attributes are read as values (path@name).</summary>
 		protected internal bool apy = true;
@@ -76,7 +76,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The element map, when it has entries.</summary>
-		public void xr(JsonObjectMap map) {
+		public void xr(ObjectMap map) {
 			if (map != null && map.A() > 0) LoadValueMap(map);
 		}
 
@@ -98,13 +98,13 @@ namespace GoogleSheets {
 		}
 
 		public virtual void ResetValueMap(ExpressionList<string> columns) {
-			l = new JsonObjectMap();
+			l = new ObjectMap();
 			for (int i = 0; i < columns.GetCount(); i++) l.p(Normalize(columns.ItemAt(i), c), "");
 			b = l.A() == 0;
 		}
 
 		/// <summary>Loads the element map (path to column name) and the index flags its paths need.</summary>
-		public virtual void LoadValueMap(JsonObjectMap map) {
+		public virtual void LoadValueMap(ObjectMap map) {
 			N = o(map, c, false);
 			aqd = N.A() > 0;
 			JsonEnumerator keys = N.F();
@@ -128,7 +128,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Paths whose repeated values the indexed streams gather; the plain stream keeps none.</summary>
-		public virtual void IndexPaths(JsonObjectMap map) { }
+		public virtual void IndexPaths(ObjectMap map) { }
 
 		/// <summary>A continuation of an earlier read; the plain stream keeps nothing across reads.</summary>
 		public virtual void SetActive(bool value) { }
@@ -222,7 +222,7 @@ namespace GoogleSheets {
 		/// <summary>Writes each finished row into the context's output row and pushes it, or hands it to the listener.</summary>
 		protected internal virtual void FlushIfPending() {
 			ArrayList values;
-			JsonObjectMap names;
+			ObjectMap names;
 			while (j.Take(out values, out names)) {
 				rows++;
 				Item row = h.lM();
@@ -235,8 +235,8 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>A map with its paths in the stream's form (leading '/', no trailing '/', prefixes kept or dropped); inverted when asked.</summary>
-		protected internal static JsonObjectMap o(JsonObjectMap map, bool keepPrefixes, bool invert) {
-			JsonObjectMap result = new JsonObjectMap();
+		protected internal static ObjectMap o(ObjectMap map, bool keepPrefixes, bool invert) {
+			ObjectMap result = new ObjectMap();
 			if (map == null) return result;
 			foreach (DictionaryEntry entry in map) {
 				if (invert) result.p(entry.Value, Normalize((string)entry.Key, keepPrefixes));
@@ -328,8 +328,8 @@ namespace GoogleSheets {
 		public override void FlushPending() { CloseFlatten(); }
 		public virtual void CloseFlatten() { base.FlushPending(); }
 
-		public override void LoadValueMap(JsonObjectMap map) { RejectElementMap(map); }
-		public virtual void RejectElementMap(JsonObjectMap map) { base.LoadValueMap(map); }
+		public override void LoadValueMap(ObjectMap map) { RejectElementMap(map); }
+		public virtual void RejectElementMap(ObjectMap map) { base.LoadValueMap(map); }
 
 		public override void ResetValueMap(ExpressionList<string> columns) {
 			base.ResetValueMap(columns);
@@ -372,7 +372,7 @@ namespace GoogleSheets {
 	/// of each column is kept (p).
 	/// </summary>
 	internal sealed class XmlRowBuilder {
-		private readonly Queue<KeyValuePair<ArrayList, JsonObjectMap>> done = new Queue<KeyValuePair<ArrayList, JsonObjectMap>>();
+		private readonly Queue<KeyValuePair<ArrayList, ObjectMap>> done = new Queue<KeyValuePair<ArrayList, ObjectMap>>();
 		private List<string> columns = new List<string>();
 		private Dictionary<string, object> values = new Dictionary<string, object>();
 		private readonly Dictionary<string, string> columnOfPath = new Dictionary<string, string>();
@@ -400,12 +400,12 @@ namespace GoogleSheets {
 			open = false;
 			if (columns.Count == 0) return;
 			ArrayList row = new ArrayList();
-			JsonObjectMap names = new JsonObjectMap();
+			ObjectMap names = new ObjectMap();
 			foreach (string column in columns) {
 				names.p(column, row.Count);
 				row.Add(values[column]);
 			}
-			done.Enqueue(new KeyValuePair<ArrayList, JsonObjectMap>(row, names));
+			done.Enqueue(new KeyValuePair<ArrayList, ObjectMap>(row, names));
 		}
 
 		public void q(string e, string column, string value) { Set(e, column, value, false); }
@@ -442,11 +442,11 @@ namespace GoogleSheets {
 			list.Add(value);
 		}
 
-		public bool Take(out ArrayList row, out JsonObjectMap names) {
+		public bool Take(out ArrayList row, out ObjectMap names) {
 			row = null;
 			names = null;
 			if (done.Count == 0) return false;
-			KeyValuePair<ArrayList, JsonObjectMap> next = done.Dequeue();
+			KeyValuePair<ArrayList, ObjectMap> next = done.Dequeue();
 			row = next.Key;
 			names = next.Value;
 			return true;
