@@ -30,11 +30,11 @@ namespace GoogleSheets
 			// same layout.
 			if (!mapped)
 			{
-				SqlApiHelpers.MapResultColumns((ObjectMap)a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
+				SqlApiHelpers.MapResultColumns(a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
 				mapped = true;
 			}
 
-			SqlApiHelpers.CopyMatchedValues((ObjectMap)a.Ha(), (ObjectList)a.HY(), mirrorMap);
+			SqlApiHelpers.CopyMatchedValues(a.Ha(), a.HY(), mirrorMap);
 		}
 	}
 }

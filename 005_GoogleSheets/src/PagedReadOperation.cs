@@ -125,7 +125,7 @@ namespace GoogleSheets {
 			rowCount++;
 			if(currentRow==null) {
 				// Only the first row is kept in currentRow.
-				currentRow=(ObjectMap)(object)row.Ha();
+				currentRow=row.Ha();
 			}
 			OnRowStart(row);
 			OnRowRead(row);
