@@ -27,8 +27,7 @@ namespace GoogleSheets
 
 			public virtual IOperand Project(AccumulatorState state)
 			{
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public virtual AccumulatorState CreateState(IOperandList operands, int index, bool skip)
@@ -89,8 +88,7 @@ namespace GoogleSheets
 
 			public override IOperand Accumulate(AccumulatorState state, IOperand value)
 			{
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -134,8 +132,7 @@ namespace GoogleSheets
 				}
 				// The count is kept so that averaging subclasses can divide by it.
 				state.Increment();
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			/// <summary>
@@ -257,8 +254,7 @@ namespace GoogleSheets
 				{
 					state.ReadOnlySet(value);
 				}
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public override IOperand Project(AccumulatorState state)
@@ -317,8 +313,7 @@ namespace GoogleSheets
 				IOperand product = new ValueOperand((decimal)first * (decimal)actual);
 				state.ReadOnlySet(state.IsNull() ? product.GetValue() : OperandOps.Add(state, product).GetValue());
 				state.Increment();
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public override IOperand Project(AccumulatorState state)
@@ -332,8 +327,7 @@ namespace GoogleSheets
 					// When the result type is 8 the decimal result is returned as a double.
 					state.ReadOnlySet((double)((decimal)state.GetValue()));
 				}
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			protected override object ToObject(IOperand value)
@@ -478,8 +472,7 @@ namespace GoogleSheets
 				// CompareTo is kept and ties keep the current one.
 				IOperand chosen = state.IsNull() ? value : ((state.CompareTo(value) > 0) ? value : state);
 				state.ReadOnlySet(chosen.GetValue());
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -493,8 +486,7 @@ namespace GoogleSheets
 			{
 				IOperand chosen = state.IsNull() ? value : ((state.CompareTo(value) < 0) ? value : state);
 				state.ReadOnlySet(chosen.GetValue());
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -695,14 +687,12 @@ namespace GoogleSheets
 
 		public override bool IsNullable()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public override bool IsAggregating()
 		{
-			bool result = true;
-			return result;
+			return true;
 		}
 
 		public override string GetTextName()
@@ -786,14 +776,12 @@ namespace GoogleSheets
 
 		public bool IsWindowed()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public bool IsCorrelated()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public IOperandList GetLastWindow()

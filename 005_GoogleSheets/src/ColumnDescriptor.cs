@@ -37,8 +37,7 @@ namespace GoogleSheets
 
     public string GetAlias()
     {
-      string alias = Alias;
-      return alias;
+      return Alias;
     }
 
     public bool HasKeyFlag()
@@ -49,62 +48,52 @@ namespace GoogleSheets
 
     public bool HasReadOnlyFlag()
     {
-      bool isReadOnly = IsReadOnly;
-      return isReadOnly;
+      return IsReadOnly;
     }
 
     public bool HasSearchableFlag()
     {
-      bool isSearchable = IsSearchable;
-      return isSearchable;
+      return IsSearchable;
     }
 
     public string GetValue()
     {
-      string value = Value;
-      return value;
+      return Value;
     }
 
     public bool HasRequiredFlag()
     {
-      bool isRequired = IsRequired;
-      return isRequired;
+      return IsRequired;
     }
 
     public string GetName()
     {
-      string name = Name;
-      return name;
+      return Name;
     }
 
     public string GetDataType()
     {
-      string dataType = DataType;
-      return dataType;
+      return DataType;
     }
 
     public string GetLabel()
     {
-      string label = Label;
-      return label;
+      return Label;
     }
 
     public bool IsHiddenFlag()
     {
-      bool isHidden = IsHidden;
-      return isHidden;
+      return IsHidden;
     }
 
     public string GetDefaultValue()
     {
-      string defaultValue = DefaultValue;
-      return defaultValue;
+      return DefaultValue;
     }
 
     public string GetDescription()
     {
-      string description = Description;
-      return description;
+      return Description;
     }
 
     public string GetFormat()
@@ -115,14 +104,12 @@ namespace GoogleSheets
 
     public int GetOrdinal()
     {
-      int ordinal = Ordinal;
-      return ordinal;
+      return Ordinal;
     }
 
     public ObjectMap GetExtras()
     {
-      ObjectMap result = extras;
-      return result;
+      return extras;
     }
 
     public void SetExtra(string key, string value)

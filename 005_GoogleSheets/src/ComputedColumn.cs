@@ -23,8 +23,7 @@ namespace GoogleSheets
 		/// </summary>
 		public override string GetTextName()
 		{
-			string result = null;
-			return result;
+			return null;
 		}
 
 		/// <summary>
@@ -51,14 +50,12 @@ namespace GoogleSheets
 
 		public bool IsWindowed()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public bool IsCorrelated()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 	}
 }

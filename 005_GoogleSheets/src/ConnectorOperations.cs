@@ -85,8 +85,7 @@ namespace GoogleSheets {
         public EvdeFen.Sql.SQLQuery[] SliceQuery(ConnectionHandle connection, EvdeFen.Sql.SQLQuery query)
         {
 		    EvdeFen.Sql.SQLQuery[] slices = SplitBySpreadsheetId(query);
-		    EvdeFen.Sql.SQLQuery[] result = slices;
-		    return result;
+		    return slices;
 	    }
 
 	    /// <summary>
@@ -114,13 +113,11 @@ namespace GoogleSheets {
                             string quotedId = id == null ? null : id.Replace("'", "''");
                             slices[i] = new EvdeFen.Sql.SQLQuery(EvdeFen.Sql.SqlParser.Parse("SELECT * FROM Sheets WHERE SpreadSheetId='" + quotedId + "'"), 1);
                         }
-                        EvdeFen.Sql.SQLQuery[] result = slices;
-                        return result;
+                        return slices;
                     }
                 }
             }
-            EvdeFen.Sql.SQLQuery[] none = null;
-            return none;
+            return null;
         }
     }
 
@@ -316,8 +313,7 @@ namespace GoogleSheets {
         public static EvdeFen.Sql.IDataAccess CreateDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.DataAccessOptions options)
         {
             EvdeFen.Sql.IDataAccess access = ConnectionHelpers.CreateDataAccess(connection, options, null);
-            EvdeFen.Sql.IDataAccess result = access;
-            return result;
+            return access;
         }
 
         public static KeyIndexMap<string, System.Type> operations = new KeyIndexMap<string, System.Type>();

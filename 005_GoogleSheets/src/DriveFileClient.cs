@@ -188,13 +188,11 @@ namespace GoogleSheets {
     }
 
     public ItemList GetListedFiles() {
-      ItemList aa = listedFiles;
-      return aa;
+      return listedFiles;
     }
 
     public int GetEncryptionAlgorithm() {
-      int aa = encryptionAlgorithm;
-      return aa;
+      return encryptionAlgorithm;
     }
 
     public void SetEncryptionAlgorithm(int aa) {
@@ -225,8 +223,7 @@ namespace GoogleSheets {
     }
 
     public int GetListResourcesMode() {
-      int aa = listResourcesMode;
-      return aa;
+      return listResourcesMode;
     }
 
     public void SetListResourcesMode(int aa) {
@@ -260,8 +257,7 @@ namespace GoogleSheets {
     }
 
     public int GetMaxPermissionResults() {
-      int aa = maxPermissionResults;
-      return aa;
+      return maxPermissionResults;
     }
 
     public void SetMaxPermissionResults(int aa) {
@@ -273,8 +269,7 @@ namespace GoogleSheets {
     }
 
     public int GetMaxResults() {
-      int aa = maxResults;
-      return aa;
+      return maxResults;
     }
 
     public void SetMaxResults(int aa) {
@@ -286,8 +281,7 @@ namespace GoogleSheets {
     }
 
     public int GetMaxTeamDriveResults() {
-      int aa = maxTeamDriveResults;
-      return aa;
+      return maxTeamDriveResults;
     }
 
     public void SetMaxTeamDriveResults(int aa) {
@@ -312,13 +306,11 @@ namespace GoogleSheets {
     }
 
     public ItemList GetPermissionItems() {
-      ItemList aa = permissionItems;
-      return aa;
+      return permissionItems;
     }
 
     public ItemList GetQueryFilters() {
-      ItemList aa = queryFilters;
-      return aa;
+      return queryFilters;
     }
 
     public byte[] GetContentBytes() {
@@ -340,8 +332,7 @@ namespace GoogleSheets {
     }
 
     public ItemList GetResourceItems() {
-      ItemList aa = resourceItems;
-      return aa;
+      return resourceItems;
     }
 
     public string GetTeamDrivesPageToken() {
@@ -354,8 +345,7 @@ namespace GoogleSheets {
     }
 
     public ItemList GetTeamDriveItems() {
-      ItemList aa = teamDriveItems;
-      return aa;
+      return teamDriveItems;
     }
 
     public string GetTempPath() {

@@ -108,8 +108,7 @@ namespace GoogleSheets
 
     public A1Range GetRange()
     {
-      A1Range range = Range;
-      return range;
+      return Range;
     }
 
     /// <summary>
@@ -441,8 +440,7 @@ namespace GoogleSheets
       step.L(new CurrencyColumnProcessor());
       step.L(new TableInternalNameTransform());
 
-      ResultStep result = step;
-      return result;
+      return step;
     }
 
     protected internal static void AddStandardHandlers(KeyIndexMap<string, string> settings, ResultStep step)

@@ -124,8 +124,7 @@ namespace GoogleSheets
 					((IDisposable)enumerator).Dispose();
 				}
 			}
-			int result = num;
-			return result;
+			return num;
 		}
 
 		/// <summary>
@@ -168,8 +167,7 @@ namespace GoogleSheets
 					((IDisposable)enumerator).Dispose();
 				}
 			}
-			int result = num;
-			return result;
+			return num;
 		}
 
 		public void AddAndHash(IOperandList other)

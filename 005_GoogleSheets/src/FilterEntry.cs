@@ -36,8 +36,7 @@ namespace GoogleSheets
 
     public EvdeFen.Sql.ColumnInfo GetColumnInfo()
     {
-      EvdeFen.Sql.ColumnInfo result = columnInfo;
-      return result;
+      return columnInfo;
     }
 
     public void SetColumnInfo(EvdeFen.Sql.ColumnInfo columnInfo)
@@ -63,8 +62,7 @@ namespace GoogleSheets
 
     public string GetValue()
     {
-      string result = value;
-      return result;
+      return value;
     }
 
     public string q() { return GetValue(); }
@@ -76,14 +74,12 @@ namespace GoogleSheets
 
     public string GetDisplayName()
     {
-      string result = displayName;
-      return result;
+      return displayName;
     }
 
     public EvdeFen.Sql.SqlTable GetTable()
     {
-      EvdeFen.Sql.SqlTable result = table;
-      return result;
+      return table;
     }
 
     public void SetTable(EvdeFen.Sql.SqlTable table)

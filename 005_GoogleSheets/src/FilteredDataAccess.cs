@@ -243,8 +243,7 @@ namespace GoogleSheets
         /// </summary>
         public virtual ExpressionList<FilteredDataAccess.KeyInfo> GetTableKeys(string tableName)
         {
-            ExpressionList<FilteredDataAccess.KeyInfo> result = null;
-            return result;
+            return null;
         }
 
         private static string EscapeLiteral(string value)

@@ -96,8 +96,7 @@ namespace GoogleSheets
 
 		protected internal virtual string GetColumnName(int a)
 		{
-			string b = null;
-			return b;
+			return null;
 		}
 
 		private void AddColumn(string a, int b)
@@ -146,20 +145,17 @@ namespace GoogleSheets
 
 		public override bool HasRows()
 		{
-			bool a = headerEnabled;
-			return a;
+			return headerEnabled;
 		}
 
 		public override bool HasFooter()
 		{
-			bool a = pushesHeader;
-			return a;
+			return pushesHeader;
 		}
 
 		public override bool HasHeader()
 		{
-			bool a = pushesHeader;
-			return a;
+			return pushesHeader;
 		}
 
 		public override void OnStart(IRequestContext a)

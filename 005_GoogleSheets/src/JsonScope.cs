@@ -42,8 +42,7 @@ namespace GoogleSheets
     /// </summary>
     public string GetName()
     {
-      string result = name;
-      return result;
+      return name;
     }
 
     /// <summary> * This method returns of the current JsonList has been closed or not
@@ -52,8 +51,7 @@ namespace GoogleSheets
     /// </returns>
     public bool IsEmpty()
     {
-      bool result = closed;
-      return result;
+      return closed;
     }
 
     /// <summary> * This method returns the Json string that was built up during the driver's execution with calls to the JsonWriter (which is built up of these JsonLinkedLists)

@@ -243,8 +243,7 @@ namespace GoogleSheets {
 				throw ex;
 			}
 
-			ObjectList result = foundSpreadsheets;
-			return result;
+			return foundSpreadsheets;
 		}
 
 		private ExpressionList<string> ResolveFolderIds(ExpressionList<string> names)
@@ -266,8 +265,7 @@ namespace GoogleSheets {
 						ids.Add(folder.Hr("id"));
 				}
 			}
-			ExpressionList<string> result = ids;
-			return result;
+			return ids;
 		}
 
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
@@ -284,8 +282,7 @@ namespace GoogleSheets {
 						ids.Add(file.Hr("id"));
 				}
 			}
-			ExpressionList<string> result = ids;
-			return result;
+			return ids;
 		}
 
 		/// <summary>
@@ -316,8 +313,7 @@ namespace GoogleSheets {
 					query += "name='" + name + "')";
 				}
 			}
-			string result = query;
-			return result;
+			return query;
 		}
 
 		private void AddSpreadsheets(string[] values)
@@ -467,8 +463,7 @@ namespace GoogleSheets {
 					}
 				}
 			}
-			KeyIndexMap<string, TableDefinition> definedTables = tables;
-			return definedTables;
+			return tables;
 		}
 
 		/// <summary>
@@ -489,8 +484,7 @@ namespace GoogleSheets {
 				counts.p(key, count);
 			}
             counts.p(name.ToLower(), 0);
-			string uniqueName = name;
-			return uniqueName;
+			return name;
 		}
 
 		private ObjectList ToObjectList(ExpressionList<string> values)
@@ -514,14 +508,12 @@ namespace GoogleSheets {
 				}
 			}
 
-			ObjectList result = list;
-			return result;
+			return list;
 		}
 
 		public string GetTag()
 		{
-			string tag = null;
-			return tag;
+			return null;
 		}
 
 		/// <summary>

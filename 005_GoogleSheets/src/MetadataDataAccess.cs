@@ -109,8 +109,7 @@ namespace GoogleSheets
         /// <returns>An <see cref="IDataConnection"/> instance.</returns>
         public IDataConnection GetConnection()
         {
-            IDataConnection result = connection;
-            return result;
+            return connection;
         }
         #endregion
 
@@ -1339,8 +1338,7 @@ namespace GoogleSheets
             row.AddEntry("StartTime", stat.StartTime == null ? null : stat.StartTime.ToUTCString("yyyy-MM-dd HH:mm:ss"));
             row.AddEntry("AffectedRows", Convert.ToString(stat.AffectedRows));
 
-            Item r = row;
-            return r;
+            return row;
         }
 
         private ColumnSet Sys_Catalogs()

@@ -7,8 +7,7 @@ namespace GoogleSheets
         /// </summary>
         public int GetPosition()
         {
-            int position = X;
-            return position;
+            return X;
         }
 
     }

@@ -44,8 +44,7 @@ namespace GoogleSheets
         /// </summary>
         public virtual bool HasRows()
         {
-            bool a = true;
-            return a;
+            return true;
         }
 
         public virtual bool HasHeader()

@@ -155,8 +155,7 @@ internal class RssDataQuery
         {
             paths = ExpandStep(paths, steps[step]);
         }
-        ObjectList result = paths;
-        return result;
+        return paths;
     }
     /// <summary>
     /// Lists indexed paths of the children under every expansion of the path. An empty name selects
@@ -262,8 +261,7 @@ internal class RssDataQuery
                 indexed = true;
             }
         }
-        bool result = indexed;
-        return result;
+        return indexed;
     }
     /// <summary>
     /// Builds one record per expanded path: configured attributes first, then default output, then
@@ -373,8 +371,7 @@ internal class RssDataQuery
         catch (System.Exception)
         {
         }
-        ObjectList result = records;
-        return result;
+        return records;
     }
     /// <summary>
     /// Maps each attribute name to its value at the given path; a later attribute with the same
@@ -389,8 +386,7 @@ internal class RssDataQuery
         {
             attributes.p(GetNodeName(index), GetNodeContent(index));
         }
-        ObjectMap result = attributes;
-        return result;
+        return attributes;
     }
     /// <summary>
     /// Walks descendants recursively, joining parent names with "_", so "author" holding "name"
@@ -661,8 +657,7 @@ internal class RssDataQuery
                 }
             }
         }
-        bool result = found;
-        return result;
+        return found;
     }
     public int CountPaths(String path)
     {
@@ -879,8 +874,7 @@ internal class RssDataQuery
                 values.p(name, value);
             }
         }
-        ObjectMap result = values;
-        return result;
+        return values;
     }
     /// <summary>
     /// Writes matched values to the request outputs under "name#"; does nothing when attrName is

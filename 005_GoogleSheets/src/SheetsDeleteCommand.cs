@@ -141,8 +141,7 @@ namespace GoogleSheets
     //Serializer layer
     public string GetPageToken()
     {
-      string token = null;
-      return token;
+      return null;
     }
     #endregion //Methods
   }

@@ -221,8 +221,7 @@ namespace GoogleSheets
     /// </summary>
     public virtual bool VisitColumn(EvdeFen.Sql.SqlColumn column)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     /// <summary>
@@ -321,8 +320,7 @@ namespace GoogleSheets
     //Special Circumstances
     public virtual bool TryCustomOperator(EvdeFen.Sql.SqlCriteria criteria, ComparisonOperand left, ComparisonOperand right, ColumnSet schema, EvdeFen.Sql.ComparisonType comparison, string infoKey, string customOperator)
     {
-      bool supported = false;
-      return supported;
+      return false;
     }
 
     public virtual bool TryAddFilter(EvdeFen.Sql.ComparisonType comparison, ComparisonOperand left, ComparisonOperand right, bool negated)
@@ -383,20 +381,17 @@ namespace GoogleSheets
 
     public virtual bool VisitOrder(EvdeFen.Sql.SqlOrderSpec order)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public virtual bool VisitLimit(EvdeFen.Sql.SqlExpression limit)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public virtual bool VisitOffset(EvdeFen.Sql.SqlExpression offset)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public void SetStatement(EvdeFen.Sql.SqlStatement statement)
@@ -431,8 +426,7 @@ namespace GoogleSheets
 
     public KeyIndexMap<string, FilterEntry> GetConditions()
     {
-      KeyIndexMap<string, FilterEntry> conditions = Conditions;
-      return conditions;
+      return Conditions;
     }
 
     public ExpressionList<ExpressionEntry> GetUnsupportedConditions()

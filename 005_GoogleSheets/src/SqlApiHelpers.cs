@@ -178,8 +178,7 @@ namespace GoogleSheets
 		public static int CommandBehaviorToInt(CommandBehavior behavior)
 		{
 			int value = (int)behavior;
-			int result = value;
-			return result;
+			return value;
 		}
 		/// <summary>
 		/// Only "1", "y", "yes" and "true" give true, after trimming and ignoring case. Null,
@@ -233,8 +232,7 @@ namespace GoogleSheets
 					map.p(row.N, (row.m == null) ? "" : row.m);
 				}
 			}
-			ObjectMap result = map;
-			return result;
+			return map;
 		}
 		public static void CopyConnectionSettings(Item request, IDataConnection connection)
 		{
@@ -1371,8 +1369,7 @@ namespace GoogleSheets
 				}
 				filter.fG(text);
 			}
-			FilterBuilder result = filter;
-			return result;
+			return filter;
 		}
 		public static FilterBuilder ApplyValueFilter(SqlValueExpression expression, FilterBuilder filter)
 		{
@@ -1414,8 +1411,7 @@ namespace GoogleSheets
 				filter.fM(OperandFlag.Null);
 				filter.fG(null);
 			}
-			FilterBuilder result = filter;
-			return result;
+			return filter;
 		}
 		public static FilterBuilder ApplyListFilter(SqlExpressionList expressions, FilterBuilder filter)
 		{
@@ -1436,8 +1432,7 @@ namespace GoogleSheets
 			}
 			filter.fo(values);
 			filter.fM(OperandFlag.List);
-			FilterBuilder result = filter;
-			return result;
+			return filter;
 		}
 		public static void AddElementMapping(string extraInfoName, Item request, ColumnInfo column, string pathPrefix)
 		{
@@ -1866,8 +1861,7 @@ namespace GoogleSheets
 					text = " columnsize=\"" + column.GetColumnSize() + "\"";
 				}
 			}
-			string result = text;
-			return result;
+			return text;
 		}
 		private static string GetReadonlyAttribute(ColumnInfo column, string tableType)
 		{

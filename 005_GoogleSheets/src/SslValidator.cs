@@ -338,8 +338,7 @@ namespace GoogleSheets
 
         public ExpressionList<byte[]> GetCollected()
         {
-		  ExpressionList<byte[]> collected = certificates;
-		  return collected;
+		  return certificates;
 		}
 
         public void AddCertificate(byte[] certificate, string subject, string issuer, string status, bool accepted) {

@@ -87,8 +87,7 @@ namespace GoogleSheets
 		}
 		public int GetCipherMode()
 		{
-			int mode = cipherMode;
-			return mode;
+			return cipherMode;
 		}
 		public void SetCipherMode(int value)
 		{
@@ -96,8 +95,7 @@ namespace GoogleSheets
 		}
 		public int GetPaddingMode()
 		{
-			int mode = paddingMode;
-			return mode;
+			return paddingMode;
 		}
 		public void SetPaddingMode(int value)
 		{
@@ -173,8 +171,7 @@ namespace GoogleSheets
 		}
 		public int GetAlgorithmId()
 		{
-			int id = algorithmId;
-			return id;
+			return algorithmId;
 		}
 		public void SetOverwrite(bool value)
 		{
@@ -182,8 +179,7 @@ namespace GoogleSheets
 		}
 		public bool GetIncludeIv()
 		{
-			bool result = includeIv;
-			return result;
+			return includeIv;
 		}
 		public void SetIncludeIv(bool value)
 		{
@@ -191,8 +187,7 @@ namespace GoogleSheets
 		}
 		public bool GetIncludeAuthTag()
 		{
-			bool result = includeAuthTag;
-			return result;
+			return includeAuthTag;
 		}
 		public void SetIncludeAuthTag(bool value)
 		{
@@ -236,8 +231,7 @@ namespace GoogleSheets
 		}
 		public int GetVariant()
 		{
-			int result = variant;
-			return result;
+			return variant;
 		}
 		public void SetTeaRounds(int value)
 		{
@@ -262,8 +256,7 @@ namespace GoogleSheets
 		}
 		public long GetInitialCounter()
 		{
-			long result = initialCounter;
-			return result;
+			return initialCounter;
 		}
 		public void SetKeyPasswordAlgorithm(string value)
 		{

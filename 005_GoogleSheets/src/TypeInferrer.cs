@@ -463,8 +463,7 @@ namespace GoogleSheets {
     }
 
     public String GetName() {
-        String result = name;
-        return result;
+        return name;
     }
 
     /// <summary>

@@ -19,8 +19,7 @@ namespace GoogleSheets
 
 		public override int ReadValue()
 		{
-			int code = valueCode;
-			return code;
+			return valueCode;
 		}
 	}
 }

@@ -253,8 +253,7 @@ namespace GoogleSheets{
 				huge+=WebUtility.HtmlEncode(label);
 				huge+="'>";
 			}
-			string result = huge;
-			return result;
+			return huge;
 		}
 	}
 
@@ -298,8 +297,7 @@ namespace GoogleSheets{
 				huge+=encoding;
 				huge+="'>";
 			}
-			string result = huge;
-			return result;
+			return huge;
 		}
 	}
 		
@@ -349,8 +347,7 @@ namespace GoogleSheets{
 			if(!slashes){
 				newBbq = newBbq.Replace("-","");
 			}
-			string result = newBbq;
-			return result;
+			return newBbq;
 		}
 	}
 
@@ -363,8 +360,7 @@ namespace GoogleSheets{
 		public override string Evaluate(string info, string[] args){
 			string working = info;
 			working = tagRegex.Replace(working, new MatchEvaluator(ReplaceTags));
-			string result = working;
-			return result;
+			return working;
 		}
 
 		private NameValueCollection colors;
