@@ -11,8 +11,7 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-            DetachedContextFactory stream = new DetachedContextFactory();
-			aggregate = new ResultWriter(stream.A());
+			aggregate = new ResultWriter(new DetachedContextFactory().A());
 			aggregate.dd(false);
 			EvdeFen.Sql.ColumnInfo c;
 			string[] expr;
