@@ -62,7 +62,7 @@ namespace GoogleSheets
             // key is overwritten by the aggregate value.
             if (this.AggregateMap.A() > 0)
             {
-                JsonEnumerator e = this.AggregateMap.F();
+                KeyEnumerator e = this.AggregateMap.F();
                 while (e.HS())
                 {
                     string key = (string)e.HQ();

@@ -123,7 +123,7 @@ namespace GoogleSheets {
 					if(column.GetOrdinal()>-1) {
 						P.ar("ColumnSize",""+column.GetOrdinal());
 					}
-					JsonEnumerator extraKeys=column.GetExtras().F();
+					KeyEnumerator extraKeys=column.GetExtras().F();
 					while(extraKeys.HS()) {
 						string key=(string)extraKeys.HQ();
 						P.ar(key,(string)column.GetExtras().O(key));

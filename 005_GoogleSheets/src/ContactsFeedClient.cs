@@ -127,7 +127,7 @@ namespace GoogleSheets {
 		protected internal String BuildQueryUrl(String url, ObjectMap parameters) {
 			if (parameters != null && parameters.GetCount() > 0) {
 				url += "?";
-				JsonEnumerator keys = parameters.GetKeys();
+				KeyEnumerator keys = parameters.GetKeys();
 				while (keys.HasMoreElements()) {
 					String key = (String)keys.NextElement();
 					String value = (String)parameters.Get(key);

@@ -261,7 +261,7 @@ namespace GoogleSheets
         // The Id column is left out of the span. If Id is the only filter, minOrdinal stays at
         // int.MaxValue and maxOrdinal stays at -1.
         int maxOrdinal = -1, minOrdinal = int.MaxValue;
-        JsonEnumerator names = filters.n();
+        KeyEnumerator names = filters.n();
         while (names.HS())
         {
           string name = (string)names.HQ();

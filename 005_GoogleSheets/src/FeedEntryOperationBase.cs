@@ -43,7 +43,7 @@ namespace GoogleSheets
 			if (isEntry)
 			{
 				ObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
-				JsonEnumerator enumerator = attributes.F();
+				KeyEnumerator enumerator = attributes.F();
 				while (enumerator.HS())
 				{
 					string key = (string)enumerator.HQ();
@@ -69,7 +69,7 @@ namespace GoogleSheets
 					{
 						entryCount++;
 						ObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
-						JsonEnumerator attributeEnumerator = entryAttributes.F();
+						KeyEnumerator attributeEnumerator = entryAttributes.F();
 						while (attributeEnumerator.HS())
 						{
 							string key = (string)attributeEnumerator.HQ();
@@ -82,7 +82,7 @@ namespace GoogleSheets
 						}
 						// Only feed values read before this entry are copied, so feed elements
 						// that come after the entries are not attached to them.
-						JsonEnumerator feedEnumerator = feedValues.F();
+						KeyEnumerator feedEnumerator = feedValues.F();
 						while (feedEnumerator.HS())
 						{
 							string key = (string)feedEnumerator.HQ();
@@ -201,7 +201,7 @@ namespace GoogleSheets
 		protected internal void WriteLinkValues(IRequestContext context, string path, string name, ObjectMap feedValues)
 		{
 			ObjectMap attributes = this.DataRequest.ReadAttributes(path);
-			JsonEnumerator enumerator = attributes.F();
+			KeyEnumerator enumerator = attributes.F();
 			while (enumerator.HS())
 			{
 				string attributeName = (string)enumerator.HQ();

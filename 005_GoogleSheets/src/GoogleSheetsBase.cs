@@ -126,7 +126,7 @@ public string BuildRowEntryXml(ObjectMap values){
 TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>");
-JsonEnumerator keys = values.F();
+KeyEnumerator keys = values.F();
 while ( keys.HS() ){
 	string key = (string)keys.HQ();
 	// Util.fD is applied to both the element name and the value before they go into the

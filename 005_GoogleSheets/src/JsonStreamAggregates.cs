@@ -33,7 +33,7 @@ namespace GoogleSheets
         public override void Initialize(ObjectMap e)
         {
             base.Initialize(e);
-            JsonEnumerator k;
+            KeyEnumerator k;
 
             if (L)
             {

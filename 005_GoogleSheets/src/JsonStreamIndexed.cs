@@ -52,7 +52,7 @@ namespace GoogleSheets
             // The base call must run first so the element map akn is filled before its keys are
             // scanned below.
             base.Initialize(e);
-            JsonEnumerator k; string l;
+            KeyEnumerator k; string l;
             bool v = !L;
             if (!v)
             {

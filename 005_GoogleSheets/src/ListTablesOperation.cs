@@ -345,7 +345,7 @@ namespace GoogleSheets {
 			KeyIndexMap<string, SheetInfo> definedSheets = new KeyIndexMap<string, SheetInfo>();
 			if (definedTables.B() > 0)
 			{
-				JsonEnumerator keys = definedTables.n();
+				KeyEnumerator keys = definedTables.n();
                 while (keys.HS())
                 {
                     bool found = false;

@@ -79,7 +79,7 @@ namespace GoogleSheets {
 				OnColumn(column);
 			}
 			if(((OperationContext)this).d!=null) {
-				JsonEnumerator keys=((OperationContext)this).d.GetConditions().n();
+				KeyEnumerator keys=((OperationContext)this).d.GetConditions().n();
 				while(keys.HS()) {
 					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
 					// Filters on mirror columns are copied into request settings under the

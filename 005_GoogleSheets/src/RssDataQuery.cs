@@ -797,7 +797,7 @@ internal class RssDataQuery
         for (int count = matches.R(), index = 0 ; index < count; index++)
         {
             ObjectMap record = (ObjectMap)matches.s(index);
-            JsonEnumerator keys = record.F();
+            KeyEnumerator keys = record.F();
             while (keys.HS())
             {
                 String key = (String)keys.HQ();
@@ -843,7 +843,7 @@ internal class RssDataQuery
         String[] patterns = new String[1];
         patterns[0] = "map:*";
         ObjectMap mappings = LoadNamespaceValues(context, patterns);
-        JsonEnumerator keys = mappings.F();
+        KeyEnumerator keys = mappings.F();
         while (keys.HS())
         {
             String key = (String)keys.HQ();

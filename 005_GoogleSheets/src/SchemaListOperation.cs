@@ -39,7 +39,7 @@ namespace GoogleSheets {
 					P.ar("SchemaName",schema.SchemaName());
 					P.ar("TableName",schema.TableName());
 					P.ar("Description",schema.Description());
-					JsonEnumerator keys=schema.Properties().F();
+					KeyEnumerator keys=schema.Properties().F();
 					while(keys.HS()) {
 						string key=(string)keys.HQ();
 						P.ar(key,(string)schema.Properties().O(key));

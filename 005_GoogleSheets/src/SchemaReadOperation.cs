@@ -34,7 +34,7 @@ namespace GoogleSheets {
 					P.ar("TableName",schema.TableName());
 					P.ar("Description",schema.Description());
 					// Properties must not be null; each key becomes a column.
-					JsonEnumerator keys=schema.Properties().F();
+					KeyEnumerator keys=schema.Properties().F();
 					while(keys.HS()) {
 						string key=(string)keys.HQ();
 						P.ar(key,(string)schema.Properties().O(key));

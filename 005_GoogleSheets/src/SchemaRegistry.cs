@@ -109,7 +109,7 @@ namespace GoogleSheets {
         /// so the table must not change while this runs.
         /// </summary>
         public string[] GetSchemaNames() {
-            JsonEnumerator keys = schemas.n();
+            KeyEnumerator keys = schemas.n();
             string[] names = new string[schemas.B()];
             int index = 0;
             // Each key fills the next slot; with 27 entries indexes 0 through 26 are written.

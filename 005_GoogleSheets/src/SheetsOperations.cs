@@ -13,7 +13,7 @@ namespace GoogleSheets {
 		public override void BuildRows() {
 			this.d.B();
 			Item row = new Item();
-			JsonEnumerator keys = this.d.j().n();
+			KeyEnumerator keys = this.d.j().n();
 			while (keys.HS()) {
 				FilterEntry entry = this.d.j().m((string)keys.HQ());
 				row.YT(entry.GetKey(), entry.GetValue());

@@ -2084,7 +2084,7 @@ namespace GoogleSheets
 			{
 				row.Add(null);
 			}
-			JsonEnumerator enumerator = values.F();
+			KeyEnumerator enumerator = values.F();
 			while (enumerator.HS())
 			{
 				int num = (int)enumerator.HQ();
@@ -2108,7 +2108,7 @@ namespace GoogleSheets
 			Monitor.Enter(syncRoot);
 			try
 			{
-				JsonEnumerator enumerator = entries.n();
+				KeyEnumerator enumerator = entries.n();
 				while (enumerator.HS())
 				{
 					string text2 = (string)enumerator.HQ();
@@ -2180,7 +2180,7 @@ namespace GoogleSheets
 					}
 				}
 			}
-			JsonEnumerator enumerator = pending.n();
+			KeyEnumerator enumerator = pending.n();
 			while (enumerator.HS())
 			{
 				string text2 = (string)enumerator.HQ();

@@ -87,7 +87,7 @@ namespace GoogleSheets
 		protected internal string SerializeJson(ObjectMap map)
         {
             TextBuilder builder;
-            JsonEnumerator keys;
+            KeyEnumerator keys;
             string key;
             object item;
             string text;

@@ -105,7 +105,7 @@ namespace GoogleSheets
 				// pendingKeys starts as a copy of every key in N; each is removed as its value is
 				// seen, and tracking stops once none remain.
 				this.pendingKeys = new ObjectMap(this.N.A());
-				JsonEnumerator keys = this.N.F();
+				KeyEnumerator keys = this.N.F();
 				while (keys.HS())
 				{
 					this.pendingKeys.p(keys.HQ(), "");
@@ -126,7 +126,7 @@ namespace GoogleSheets
 			this.hasIndexedPaths = this.indexedPaths != null && this.indexedPaths.A() > 0;
 			if (this.hasIndexedPaths)
 			{
-				JsonEnumerator keys = this.indexedPaths.F();
+				KeyEnumerator keys = this.indexedPaths.F();
 				while (keys.HS())
 				{
 					string path = (string)keys.HQ();
@@ -381,7 +381,7 @@ namespace GoogleSheets
 		/// <summary>need to write inlining hashsets and handle list of lists </summary>
 		private void WriteHashSets()
 		{
-			JsonEnumerator keys = this.hashSets.n();
+			KeyEnumerator keys = this.hashSets.n();
 			while (keys.HS())
 			{
 				string key = (string)keys.HQ();
@@ -858,7 +858,7 @@ namespace GoogleSheets
 			// each column gets the whole list.
 			if (buffers.B() > 0)
 			{
-				JsonEnumerator keys = buffers.n();
+				KeyEnumerator keys = buffers.n();
 				while (keys.HS())
 				{
 					string key = (string)keys.HQ();

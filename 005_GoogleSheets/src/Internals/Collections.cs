@@ -49,7 +49,7 @@ namespace GoogleSheets {
 		public void B(TKey key) { Remove(key); }
 
 		/// <summary>The keys, one at a time.</summary>
-		public JsonEnumerator n() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator n() { return new KeyEnumerator(Keys); }
 	}
 
 	/// <summary>
@@ -123,19 +123,19 @@ namespace GoogleSheets {
 		public object O(object key) { return this[key]; }
 		public object Get(object key) { return this[key]; }
 		public int GetCount() { return Count; }
-		public JsonEnumerator GetKeys() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator GetKeys() { return new KeyEnumerator(Keys); }
 		public int A() { return Count; }
 
 		/// <summary>The keys, one at a time.</summary>
-		public JsonEnumerator F() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator F() { return new KeyEnumerator(Keys); }
 	}
 
 	/// <summary>Walks the keys of a map as they were when it began: HS tells whether one is left, HQ gives it.</summary>
-	public sealed class JsonEnumerator {
+	public sealed class KeyEnumerator {
 		private readonly object[] keys;
 		private int index;
 
-		public JsonEnumerator(ICollection keys) {
+		public KeyEnumerator(ICollection keys) {
 			this.keys = new object[keys.Count];
 			keys.CopyTo(this.keys, 0);
 		}

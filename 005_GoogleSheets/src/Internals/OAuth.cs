@@ -60,7 +60,7 @@ namespace GoogleSheets {
 			StringBuilder query = new StringBuilder();
 			Add(query, "client_id", Required(tokens.ClientId, "OAuthClientId"));
 			Add(query, "redirect_uri", tokens.RedirectUri);
-			JsonEnumerator keys = tokens.ay().F();
+			KeyEnumerator keys = tokens.ay().F();
 			while (keys.HS()) {
 				string key = (string)keys.HQ();
 				Add(query, key, (string)tokens.ay().O(key));

@@ -107,7 +107,7 @@ namespace GoogleSheets {
 		public virtual void LoadValueMap(ObjectMap map) {
 			N = o(map, c, false);
 			aqd = N.A() > 0;
-			JsonEnumerator keys = N.F();
+			KeyEnumerator keys = N.F();
 			while (keys.HS()) {
 				string path = (string)keys.HQ();
 				string attribute = "";
