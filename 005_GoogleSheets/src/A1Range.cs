@@ -17,7 +17,7 @@ namespace GoogleSheets {
                 ParsePart(StringHelper.m(range, 0, range.IndexOf(":")), true);
                 ParsePart(StringHelper.m(range, range.IndexOf(":") + 1, range.Length), false);
             }
-            else if (range.IndexOf(":") == range.Length) throw ErrorFactory2.j("GoogleSheets Exception", "The range format was invalid. Use the format A1:C4 to specify a range.");
+            else if (range.IndexOf(":") == range.Length) throw ApiErrorFactory.j("GoogleSheets Exception", "The range format was invalid. Use the format A1:C4 to specify a range.");
             else ParsePart(range, true);
         }
         private void ParsePart(string part, bool isStart) {
@@ -33,7 +33,7 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartRowIndex(ErrorContext.YD(StringHelper.L(part, counter), 0));
+                    SetStartRowIndex(Util.YD(StringHelper.L(part, counter), 0));
                     SetStartColumnLetters(token);
                 }
                 else {
@@ -46,14 +46,14 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartRowIndex(ErrorContext.YD(token, 0));
+                    SetStartRowIndex(Util.YD(token, 0));
                     counter++;
                     token = "";
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartColumnIndex(ErrorContext.YD(token, 0));
+                    SetStartColumnIndex(Util.YD(token, 0));
                 }
             }
             else {
@@ -64,7 +64,7 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndRowIndex(ErrorContext.YD(StringHelper.L(part, counter), 0));
+                    SetEndRowIndex(Util.YD(StringHelper.L(part, counter), 0));
                     SetEndColumnLetters(token);
                 }
                 else {
@@ -75,14 +75,14 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndRowIndex(ErrorContext.YD(token, 0));
+                    SetEndRowIndex(Util.YD(token, 0));
                     counter++;
                     token = "";
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndColumnIndex(ErrorContext.YD(token, 0));
+                    SetEndColumnIndex(Util.YD(token, 0));
                 }
             }
         }
@@ -131,7 +131,7 @@ namespace GoogleSheets {
         /// </summary>
         public static string ToColumnLetters(Int32 index) {
             Int32 dividend = index + 1;
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             Int32 modulo;
             while (dividend > 0) {
                 modulo = (dividend - 1) % 26;
@@ -181,7 +181,7 @@ namespace GoogleSheets {
             endColumnIndex = ToColumnNumber(newVal);
         }
         public string ToA1Notation() {
-            DescriptionBuilder w = new DescriptionBuilder(this.GetStartColumnLetters());
+            TextBuilder w = new TextBuilder(this.GetStartColumnLetters());
             // A row of 0 means no row was given and is left out, so whole-column ranges print as
             // "B:D".
             if (GetStartRowIndex() > 0) w.bH(GetStartRowIndex());

@@ -22,16 +22,16 @@ namespace GoogleSheets
 			string nodePath;
 			int length;
 			int i;
-			if(ErrorContext.s())
+			if(Util.s())
 			{
-				ErrorContext.OU(l, null);
+				Util.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
 			id = l.HY("id");
-			if(ErrorContext.fY(id))
-				throw ErrorFactory2.j("DocsACLListException", "The Id must be specified.");
+			if(Util.fY(id))
+				throw ApiErrorFactory.j("DocsACLListException", "The Id must be specified.");
 			
 			// we need just the resource id for the feed
 			string parentId = StringHelper.L(id, id.LastIndexOf("/"));
@@ -45,7 +45,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!ErrorContext.fY(acl))
+				if(!Util.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}
@@ -78,7 +78,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Get all ACL entries of the ACL for a document, file, or collection.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -7,12 +7,12 @@ namespace GoogleSheets
 	/// Runs the single-activity lookup: builds the request URL from the "id" input, sends one GET,
 	/// and flattens the JSON reply into one pushed result row.
 	/// </summary>
-	internal class ActivityGet : ApiClientBase2, IApiMethod
+	internal class ActivityGet : GooglePlusServiceBase, IApiMethod
 	{
         public void Execute(IRequestContext k)
         {
-            if (ErrorContext.IsTraceEnabled())
-                ErrorContext.TraceInputs(k, null);
+            if (Util.IsTraceEnabled())
+                Util.TraceInputs(k, null);
 
             // Config is assigned before BaseUrl and SendRequest are used, so anything they read
             // from the request context sees this call's inputs.
@@ -21,11 +21,11 @@ namespace GoogleSheets
             // The id is required, and an empty string counts as missing the same as null, so no
             // request is sent without it.
             String o = k.GetInput("id");
-            if (ErrorContext.IsNullOrEmpty(o))
-                throw ErrorFactory2.Create("PlusActivityGetException", "The Id must be specified.", new object[0]);
+            if (Util.IsNullOrEmpty(o))
+                throw ApiErrorFactory.Create("PlusActivityGetException", "The Id must be specified.", new object[0]);
             // The id is URL-encoded because it becomes a path segment; a raw slash or question
             // mark would change the resource the request addresses.
-            l += ErrorContext.UrlEncode(o);
+            l += Util.UrlEncode(o);
 
             // Get the current results
             String v = "";
@@ -40,7 +40,7 @@ namespace GoogleSheets
             {
                 // A non-empty reply at this point is raised as a ParameterMissingException
                 // carrying that text; otherwise the API error is passed to HandleError.
-                if (!ErrorContext.IsNullOrEmpty(v))
+                if (!Util.IsNullOrEmpty(v))
                     throw new ParameterMissingException(v);
                 else
                     HandleError(eq);
@@ -191,7 +191,7 @@ namespace GoogleSheets
         /// </summary>
         public string GetDescription()
 		{
-            DescriptionBuilder m = new DescriptionBuilder();
+            TextBuilder m = new TextBuilder();
 			m.Append("<mirorel:info desc='Get an activity.'>");
 			m.Append(GoogleServiceBase.NamespaceDeclarationXml);
 			m.Append(GoogleServiceBase.AuthTokenInputXml);

@@ -4,7 +4,7 @@ namespace GoogleSheets{
 internal class AddRow: GoogleSheetsBase, IApiMethod{
 public void Execute(IRequestContext context){
 	
-if(ErrorContext.s()) ErrorContext.OU( context, null);
+if(Util.s()) Util.OU( context, null);
 	
 Config =context;
 string authToken = base.GetAuthToken(context, ServiceName);
@@ -17,20 +17,20 @@ string feedLink = context.HY("feedlink");
 	
 // Target precedence: an explicit listfeed first, then a worksheet id, then a lookup by name or
 // feedlink together with sheetname.
-if(!ErrorContext.fY(listFeed)) feedUrl = listFeed;
-else if(! ErrorContext.fY(id)) feedUrl = id.Replace("/worksheets/", "/list/") + "/private/full";
+if(!Util.fY(listFeed)) feedUrl = listFeed;
+else if(! Util.fY(id)) feedUrl = id.Replace("/worksheets/", "/list/") + "/private/full";
 else {
 // A sheet name is always required for the lookup, together with either the spreadsheet name or a
 // feedlink.
-if(ErrorContext.fY(sheetName) || (ErrorContext.fY(name) && ErrorContext.fY(feedLink)))
-throw ErrorFactory2.j("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
+if(Util.fY(sheetName) || (Util.fY(name) && Util.fY(feedLink)))
+throw ApiErrorFactory.j("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
 
 feedUrl = GetAuthToken(context, authToken); 
-if (ErrorContext.fY(feedUrl)) 
-throw ErrorFactory2.j("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+if (Util.fY(feedUrl)) 
+throw ApiErrorFactory.j("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 
-JsonObjectMap values = new JsonObjectMap();
+ObjectMap values = new ObjectMap();
 
 string[] mapNames = context.lG().HM("map:*");
 bool allEmpty = true;
@@ -43,12 +43,12 @@ for(int index = 0;index<mapNames.Length;index++) {
 	// Dropping the "map:" prefix (four characters) gives the name of the input that holds the
 	// value for that column.
 	string value = context.HY(mapNames[index].Substring(4));
-	if ( ! ErrorContext.fY(value)) allEmpty = false;	
+	if ( ! Util.fY(value)) allEmpty = false;	
 values.p(column, value);
 }
 
 // Adding the row is refused only when every mapped value is blank.
-if(allEmpty) throw ErrorFactory2.j("AddRowException", "You cannot insert a row of empty data into a spreadsheet.", new object[] {});
+if(allEmpty) throw ApiErrorFactory.j("AddRowException", "You cannot insert a row of empty data into a spreadsheet.", new object[] {});
 string entryXml = BuildRowEntryXml(values);
 string response = this.SendRequestWithVersion(InsertAction, entryXml, authToken, feedUrl, "3.0");
 // Success is judged by an XML-prefixed reply; any other response text is raised as the error.
@@ -65,7 +65,7 @@ else throw new ParameterMissingException(response);
 
 
 public string GetManifest(){
-DescriptionBuilder builder  = new DescriptionBuilder();
+TextBuilder builder  = new TextBuilder();
 builder.bH("<mirorel:info desc='Add a new row to a Google worksheet. Note that this only works with worksheets containing column headers.'>");
 builder.bH( GoogleServiceBase.NamespaceDeclarationXml);
 builder.bH(GoogleServiceBase.AuthTokenInputXml);

@@ -27,8 +27,7 @@ namespace GoogleSheets
 
 			public virtual IOperand Project(AccumulatorState state)
 			{
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public virtual AccumulatorState CreateState(IOperandList operands, int index, bool skip)
@@ -89,8 +88,7 @@ namespace GoogleSheets
 
 			public override IOperand Accumulate(AccumulatorState state, IOperand value)
 			{
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -134,8 +132,7 @@ namespace GoogleSheets
 				}
 				// The count is kept so that averaging subclasses can divide by it.
 				state.Increment();
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			/// <summary>
@@ -257,8 +254,7 @@ namespace GoogleSheets
 				{
 					state.ReadOnlySet(value);
 				}
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public override IOperand Project(AccumulatorState state)
@@ -317,8 +313,7 @@ namespace GoogleSheets
 				IOperand product = new ValueOperand((decimal)first * (decimal)actual);
 				state.ReadOnlySet(state.IsNull() ? product.GetValue() : OperandOps.Add(state, product).GetValue());
 				state.Increment();
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			public override IOperand Project(AccumulatorState state)
@@ -332,8 +327,7 @@ namespace GoogleSheets
 					// When the result type is 8 the decimal result is returned as a double.
 					state.ReadOnlySet((double)((decimal)state.GetValue()));
 				}
-				IOperand result = state;
-				return result;
+				return state;
 			}
 
 			protected override object ToObject(IOperand value)
@@ -478,8 +472,7 @@ namespace GoogleSheets
 				// CompareTo is kept and ties keep the current one.
 				IOperand chosen = state.IsNull() ? value : ((state.CompareTo(value) > 0) ? value : state);
 				state.ReadOnlySet(chosen.GetValue());
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -493,8 +486,7 @@ namespace GoogleSheets
 			{
 				IOperand chosen = state.IsNull() ? value : ((state.CompareTo(value) < 0) ? value : state);
 				state.ReadOnlySet(chosen.GetValue());
-				IOperand result = state;
-				return result;
+				return state;
 			}
 		}
 
@@ -542,13 +534,13 @@ namespace GoogleSheets
 		{
 			Contract.Assert(this.source != null);
 			((IColumnExpression)this.source).Prepare(sink);
-			if (ErrorContext.YP(GetAlias(), AggregateNames.Count))
+			if (Util.YP(GetAlias(), AggregateNames.Count))
 			{
 				this.accumulator = new AggregateColumn.CountAllAccumulator();
 			}
 			else
 			{
-				if (ErrorContext.YP(GetAlias(), AggregateNames.CountBig))
+				if (Util.YP(GetAlias(), AggregateNames.CountBig))
 				{
 					this.accumulator = new AggregateColumn.CountAllLongAccumulator();
 				}
@@ -559,55 +551,55 @@ namespace GoogleSheets
 					{
 						throw new Exception("Aggregate function " + GetAlias().ToUpper() + " cannot contain '*' argument");
 					}
-					if (ErrorContext.YP(GetAlias(), AggregateNames.Avg))
+					if (Util.YP(GetAlias(), AggregateNames.Avg))
 					{
 						this.accumulator = new AggregateColumn.CountAccumulator(this.source.GetColumnInfo(-1, 0));
 					}
 					else
 					{
-						if (ErrorContext.YP(GetAlias(), AggregateNames.Var))
+						if (Util.YP(GetAlias(), AggregateNames.Var))
 						{
 							this.accumulator = new AggregateColumn.SampleVarianceAccumulator(this.source.GetColumnInfo(-1, 0));
 						}
 						else
 						{
-							if (ErrorContext.YP(GetAlias(), AggregateNames.VarP))
+							if (Util.YP(GetAlias(), AggregateNames.VarP))
 							{
 								this.accumulator = new AggregateColumn.VarianceAccumulator(this.source.GetColumnInfo(-1, 0));
 							}
 							else
 							{
-								if (ErrorContext.YP(GetAlias(), AggregateNames.StDev))
+								if (Util.YP(GetAlias(), AggregateNames.StDev))
 								{
 									this.accumulator = new AggregateColumn.SampleStdDevAccumulator(this.source.GetColumnInfo(-1, 0));
 								}
 								else
 								{
-									if (ErrorContext.YP(GetAlias(), AggregateNames.StDevP))
+									if (Util.YP(GetAlias(), AggregateNames.StDevP))
 									{
 										this.accumulator = new AggregateColumn.StdDevAccumulator(this.source.GetColumnInfo(-1, 0));
 									}
 									else
 									{
-										if (ErrorContext.YP(GetAlias(), AggregateNames.Min))
+										if (Util.YP(GetAlias(), AggregateNames.Min))
 										{
 											this.accumulator = new AggregateColumn.MinAccumulator(this.source.GetColumnInfo(-1, 0));
 										}
 										else
 										{
-											if (ErrorContext.YP(GetAlias(), AggregateNames.Max))
+											if (Util.YP(GetAlias(), AggregateNames.Max))
 											{
 												this.accumulator = new AggregateColumn.MaxAccumulator(this.source.GetColumnInfo(-1, 0));
 											}
 											else
 											{
-												if (ErrorContext.YP(GetAlias(), AggregateNames.Sum))
+												if (Util.YP(GetAlias(), AggregateNames.Sum))
 												{
 													this.accumulator = new AggregateColumn.SumAccumulator(this.source.GetColumnInfo(-1, 0));
 												}
 												else
 												{
-													if (ErrorContext.YP(GetAlias(), AggregateNames.FirstValue))
+													if (Util.YP(GetAlias(), AggregateNames.FirstValue))
 													{
 														this.accumulator = new AggregateColumn.FirstValueAccumulator(this.source.GetColumnInfo(-1, 0));
 													}
@@ -654,7 +646,7 @@ namespace GoogleSheets
 			{
 				if (newSource != null && newSource is StarColumn)
 				{
-					if (ErrorContext.YP(((StarColumn)newSource).GetName(), "*"))
+					if (Util.YP(((StarColumn)newSource).GetName(), "*"))
 					{
 						this.isStar = true;
 						// '*' is swapped for a literal 1 column that has this column as its owner.
@@ -695,14 +687,12 @@ namespace GoogleSheets
 
 		public override bool IsNullable()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public override bool IsAggregating()
 		{
-			bool result = true;
-			return result;
+			return true;
 		}
 
 		public override string GetTextName()
@@ -724,7 +714,7 @@ namespace GoogleSheets
 		/// </summary>
 		public bool IsCountFunction()
 		{
-			bool result = ErrorContext.YP(GetAlias(), "COUNT");
+			bool result = Util.YP(GetAlias(), "COUNT");
 			return result;
 		}
 
@@ -732,7 +722,7 @@ namespace GoogleSheets
 		{
 			string alias = formulaColumn.GetAlias();
 			// The user's alias is preferred; without one, a name is built from the formula.
-			string result = ErrorContext.IsNullOrEmpty(alias) ? SqlApiHelpers.GetFormulaColumnName(formulaColumn) : alias;
+			string result = Util.IsNullOrEmpty(alias) ? SqlApiHelpers.GetFormulaColumnName(formulaColumn) : alias;
 			return result;
 		}
 
@@ -786,14 +776,12 @@ namespace GoogleSheets
 
 		public bool IsWindowed()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public bool IsCorrelated()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public IOperandList GetLastWindow()

@@ -6,13 +6,12 @@ namespace GoogleSheets
 	/// </summary>
 	internal class AggregateRowProcessor : RowProcessor
 	{
-		protected internal StringList2<string[]> aggregateColumns = new StringList2<string[]>();
+		protected internal GrowableList<string[]> aggregateColumns = new GrowableList<string[]>();
 		internal ResultWriter aggregate;
 
 		public override void Initialize(IRequestContext a)
 		{
-            xVj stream = new xVj();
-			aggregate = new ResultWriter(stream.A());
+			aggregate = new ResultWriter(new DetachedContextFactory().A());
 			aggregate.dd(false);
 			EvdeFen.Sql.ColumnInfo c;
 			string[] expr;
@@ -22,11 +21,11 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				c = oInfos[nIndex];
-				if (!ErrorContext.fY(c.GetExtraInfo("other:isInsideAggregate")))
+				if (!Util.fY(c.GetExtraInfo("other:isInsideAggregate")))
 				{
 					// Only the first two parts are used, so the metadata needs at least one "_" or
 					// indexing fails.
-					expr = ErrorContext.KY(c.GetExtraInfo("other:isInsideAggregate"), "_");
+					expr = Util.KY(c.GetExtraInfo("other:isInsideAggregate"), "_");
 					str = expr[0];
 					objType = expr[1];
 					aggregateColumns.Add(new string[] { c.GetColumnName(), str, objType });
@@ -34,12 +33,12 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			for (int nIndex = 0; nIndex < aggregateColumns.m(); nIndex++)
 			{
 				string[] parent = aggregateColumns.K(nIndex);
-				if (!ErrorContext.fY(a.Hr(parent[1])))
+				if (!Util.fY(a.Hr(parent[1])))
 				{
 					// Each value is parsed on its own and the first parsed item supplies the
 					// field.

@@ -18,7 +18,7 @@ namespace GoogleSheets
 					this.context.le();
 					num++;
 				}
-				this.pendingRows = new StringList2<StringList2<object>>();
+				this.pendingRows = new GrowableList<GrowableList<object>>();
 			}
 		}
 
@@ -37,7 +37,7 @@ namespace GoogleSheets
 				}
 				if (this.mode == BatchRowWriter.ModeQuoted)
 				{
-					this.currentRow.Add(ErrorContext.al(ErrorContext.KY(value, this.separator)));
+					this.currentRow.Add(Util.al(Util.KY(value, this.separator)));
 					return;
 				}
 				if (this.mode == BatchRowWriter.ModeReplaced)
@@ -60,7 +60,7 @@ namespace GoogleSheets
 				{
 					if (!this.headerRead)
 					{
-						this.columnMap = new JsonObjectMap();
+						this.columnMap = new ObjectMap();
 						int num = 0;
 						while (num < this.currentRow.m())
 						{
@@ -79,14 +79,14 @@ namespace GoogleSheets
 							this.FlushRows();
 						}
 					}
-					this.currentRow = new StringList2<object>();
+					this.currentRow = new GrowableList<object>();
 				}
 				catch (Exception ex)
 				{
 					// A failure is stored rather than thrown, and the current row is then
 					// replaced.
-					this.error = new ApiException("CSVHandler", ErrorContext.ar(ex));
-					this.currentRow = new StringList2<object>();
+					this.error = new ApiException("CSVHandler", Util.ar(ex));
+					this.currentRow = new GrowableList<object>();
 				}
 			}
 		}
@@ -95,11 +95,11 @@ namespace GoogleSheets
 
 		private Exception error;
 
-		private StringList2<object> currentRow;
+		private GrowableList<object> currentRow;
 
-		private StringList2<StringList2<object>> pendingRows;
+		private GrowableList<GrowableList<object>> pendingRows;
 
-		private JsonObjectMap columnMap;
+		private ObjectMap columnMap;
 
 		private string separator;
 

@@ -18,17 +18,17 @@ namespace GoogleSheets
                 {
                     // Names are stored lowercased, using the output name when one is set, so
                     // lookups use that form.
-                    this.dateColumns.Add((ErrorContext.fY(columnInfo.GetExtraInfo("other:OutputName")) ? columnName : columnInfo.GetExtraInfo("other:OutputName")).ToLower());
+                    this.dateColumns.Add((Util.fY(columnInfo.GetExtraInfo("other:OutputName")) ? columnName : columnInfo.GetExtraInfo("other:OutputName")).ToLower());
                 }
             }
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
             foreach (string text in this.dateColumns)
             {
                 string value = a.Hr(text);
-                bool flag = !ErrorContext.fY(value);
+                bool flag = !Util.fY(value);
                 if (flag)
                 {
                     // Throws on any non-numeric, non-empty date value.
@@ -41,6 +41,6 @@ namespace GoogleSheets
             }
         }
 
-        private StringList2<string> dateColumns = new StringList2<string>();
+        private GrowableList<string> dateColumns = new GrowableList<string>();
     }
 }

@@ -20,7 +20,7 @@ namespace GoogleSheets {
             string xml;
             // An event with an empty start time produces no XML at all, so it is left out of the
             // entry.
-            if (!ErrorContext.fY(startTime)) {
+            if (!Util.fY(startTime)) {
                 // A custom type is sent as a free-text label. A built-in type is sent as rel using
                 // GetLabel.
                 if (eventType.IsCustom()) { xml = "<gContact:event label='" + SecurityElement.Escape(eventType.GetValue()) + "'><gd:when startTime='" + SecurityElement.Escape(startTime) + "' /></gContact:event>"; }
@@ -50,7 +50,7 @@ namespace GoogleSheets {
         /// Both key and value must be non-empty, otherwise no element is emitted. Both are
         /// XML-escaped for the single-quoted attributes.
         /// </summary>
-        public string ToXml() { string xml; if (!ErrorContext.fY(key) && !ErrorContext.fY(value)) { xml = "<gContact:userDefinedField key='" + SecurityElement.Escape(key) + "' value='" + SecurityElement.Escape(value) + "'/>"; } else { xml = ""; } return xml; }
+        public string ToXml() { string xml; if (!Util.fY(key) && !Util.fY(value)) { xml = "<gContact:userDefinedField key='" + SecurityElement.Escape(key) + "' value='" + SecurityElement.Escape(value) + "'/>"; } else { xml = ""; } return xml; }
 
         public string GetKey() { string result = key; return result; }
 
@@ -71,7 +71,7 @@ namespace GoogleSheets {
         /// A KeyValuePair property is written as an escaped value attribute. Any other type places
         /// the value inside the element as child content, so it is inserted without escaping.
         /// </summary>
-        public string ToXml() { string xml; if (!ErrorContext.fY(name) && !ErrorContext.fY(value)) { xml = "<gd:extendedProperty name='" + SecurityElement.Escape(name) + "' " + ((type == ExtendedPropertyType.KeyValuePair) ? ("value='" + SecurityElement.Escape(value) + "'/>") : (">" + value + "</gd:extendedProperty>")); } else { xml = ""; } return xml; }
+        public string ToXml() { string xml; if (!Util.fY(name) && !Util.fY(value)) { xml = "<gd:extendedProperty name='" + SecurityElement.Escape(name) + "' " + ((type == ExtendedPropertyType.KeyValuePair) ? ("value='" + SecurityElement.Escape(value) + "'/>") : (">" + value + "</gd:extendedProperty>")); } else { xml = ""; } return xml; }
     }
     internal sealed class EmailAddressType {
         /// <summary>
@@ -295,12 +295,12 @@ namespace GoogleSheets {
         public static ExtendedPropertyType Parse(string value) {
             string lower = value.ToLower(); ExtendedPropertyType result;
             if (KeyValuePair.GetLabel().ToLower().Equals(lower)) { result = KeyValuePair; } else if (XmlBlob.GetLabel().ToLower().Equals(lower)) { result = XmlBlob; }
-            else { string code = "ContactCoreException"; string message = "The value {0} is not a valid value for the ExtendedProperty schema."; object[] args = new object[1]; args[0] = value; throw ErrorFactory2.j(code, message, args); } return result;
+            else { string code = "ContactCoreException"; string message = "The value {0} is not a valid value for the ExtendedProperty schema."; object[] args = new object[1]; args[0] = value; throw ApiErrorFactory.j(code, message, args); } return result;
         }
     }
     internal class CreateContactOperation : ContactsFeedClient, IApiMethod {
         public void Execute(IRequestContext context) {
-            if (ErrorContext.s()) { ErrorContext.OU(context, null); }
+            if (Util.s()) { Util.OU(context, null); }
             ContactEntry entry = new ContactEntry();
             agt = context;
             string fullName = context.HY("fullname");
@@ -330,7 +330,7 @@ namespace GoogleSheets {
                 string when = context.HY(string.Concat(eventName, "#", (i + 1)));
                 // The check runs inside the loop, after the value is read. It throws only when a
                 // value has no matching type at the same 1-based index; extra types are ignored.
-                if (i >= eventTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of Event Types and Event Values"); }
+                if (i >= eventTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Event Types and Event Values"); }
                 EventType eventType = EventType.Parse(context.HY(string.Concat("eventtype#", (i + 1))));
                 // Each event is attached through AddCustomField together with its parsed type.
                 entry.AddCustomField(when, eventType);
@@ -339,7 +339,7 @@ namespace GoogleSheets {
             int emailCount = context.Ha("emailaddress");
             for (int i = 0; i < emailCount; i++) {
                 string email = context.HY(string.Concat("emailaddress#", (i + 1)));
-                if (i >= emailTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of Email Types and Email Values"); }
+                if (i >= emailTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Email Types and Email Values"); }
                 EmailAddressType emailType = EmailAddressType.Parse(context.HY(string.Concat("emailaddresstype#", (i + 1))));
                 // Only the first e-mail address (i == 0) is flagged true in the third argument.
                 // Every later one is flagged false, whatever its type.
@@ -349,7 +349,7 @@ namespace GoogleSheets {
             int phoneCount = context.Ha("phonenumber");
             for (int i = 0; i < phoneCount; i++) {
                 string phone = context.HY(string.Concat("phonenumber#", (i + 1)));
-                if (i >= phoneTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values"); }
+                if (i >= phoneTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values"); }
                 PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY(string.Concat("phonenumbertype#", (i + 1))));
                 entry.AddPhone(phone, phoneType, i == 0);
             }
@@ -357,7 +357,7 @@ namespace GoogleSheets {
             int addressCount = context.Ha("address");
             for (int i = 0; i < addressCount; i++) {
                 string address = context.HY(string.Concat("address#", (i + 1)));
-                if (i >= addressTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of Address Types and Address Values"); }
+                if (i >= addressTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Address Types and Address Values"); }
                 // Postal addresses reuse EmailAddressType for their home, work or other type. An
                 // address type that is not a known label gets a custom type, just as an e-mail
                 // type does.
@@ -371,7 +371,7 @@ namespace GoogleSheets {
             int relationCount = context.Ha(relationName);
             for (int i = 0; i < relationCount; i++) {
                 string person = context.HY(string.Concat(relationName, "#", (i + 1)));
-                if (i >= relationTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of Relation Types and Relation Values"); }
+                if (i >= relationTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Relation Types and Relation Values"); }
                 RelationType relationType = RelationType.Parse(context.HY(string.Concat("relationtype#", (i + 1))));
                 entry.AddRelation(person, relationType);
             }
@@ -379,7 +379,7 @@ namespace GoogleSheets {
             int websiteCount = context.Ha("website");
             for (int i = 0; i < websiteCount; i++) {
                 string website = context.HY(string.Concat("website#", (i + 1)));
-                if (i >= websiteTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of Website Types and Website Values"); }
+                if (i >= websiteTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Website Types and Website Values"); }
                 WebsiteType websiteType = WebsiteType.Parse(context.HY(string.Concat("websitetype#", (i + 1))));
                 entry.AddWebsite(website, websiteType, i == 0);
             }
@@ -387,7 +387,7 @@ namespace GoogleSheets {
             int imCount = context.Ha("im");
             for (int i = 0; i < imCount; i++) {
                 string im = context.HY(string.Concat("im#", (i + 1)));
-                if (i >= imTypeCount) { throw ErrorFactory2.j("Contact Create", "You must specify an equal number of IM Types and IM Values"); }
+                if (i >= imTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of IM Types and IM Values"); }
                 ImProtocol protocol = ImProtocol.Parse(context.HY(string.Concat("imtype#", (i + 1))));
                 entry.AddInstantMessage(im, protocol, i == 0);
             }
@@ -399,7 +399,7 @@ namespace GoogleSheets {
             int userDefinedCount = context.Ha("userdefinedname");
             // User-defined names and values must have the same count. This is checked before the
             // loop, unlike the per-index type checks above.
-            if (userDefinedCount != context.Ha("userdefinedvalue")) { throw ErrorFactory2.j("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
+            if (userDefinedCount != context.Ha("userdefinedvalue")) { throw ApiErrorFactory.j("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
             for (int i = 0; i < userDefinedCount; i++) {
                 // These are read with a zero-based index passed to aS, not with a "name#n" key
                 // built by Concat.
@@ -415,7 +415,7 @@ namespace GoogleSheets {
             // back to KeyValuePair.
             int propertyTypeCount = context.Ha("extendedpropertytype");
             // Only names and values must match in count; types are optional.
-            if (propertyNameCount != propertyValueCount) { throw ErrorFactory2.j("Contact Create", "The ExtendedPropertyName count must equal the ExtendPropertyValue count."); }
+            if (propertyNameCount != propertyValueCount) { throw ApiErrorFactory.j("Contact Create", "The ExtendedPropertyName count must equal the ExtendPropertyValue count."); }
             for (int i = 0; i < propertyNameCount; i++) {
                 string name = context.aS("extendedpropertyname", i);
                 string value = context.aS("extendedpropertyvalue", i);
@@ -433,7 +433,7 @@ namespace GoogleSheets {
             // An empty "domain" input sends the entry to the default contacts feed. Otherwise the
             // feed URL is built from the domain. Both branches send the same XML with protocol
             // version "3.0".
-            if (ErrorContext.fY(context.HY("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
+            if (Util.fY(context.HY("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
             else { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.GetContactsFeedUrl(context.HY("domain")), "3.0"); }
             Reader = new FeedCacheSettings();
             Reader.oc(true);
@@ -459,7 +459,7 @@ namespace GoogleSheets {
         /// itself does not enforce fullname or the defaults listed here.
         /// </summary>
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Creates a google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input name=fullname                     desc='The fullname of the contact.'  req=true/>");
             k.bH("<input name=nickname                     desc='The nickname of the contact.' />");
@@ -503,10 +503,10 @@ namespace GoogleSheets {
         /// <summary>
         /// This delete path hands the whole context to UpdateContact.
         /// </summary>
-        public void Execute(IRequestContext context) { if (ErrorContext.s()) { ErrorContext.OU(context, null); } UpdateContact(context); }
+        public void Execute(IRequestContext context) { if (Util.s()) { Util.OU(context, null); } UpdateContact(context); }
 
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Deletes a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input  name=editlink              desc='The editlink of the contact/contact group.'   req='true'/>");
             k.bH("<input  name=etag                  desc='Before deleting the item checks if the item has been changed.' />");
@@ -525,15 +525,15 @@ namespace GoogleSheets {
         private string authToken = ""; private string response = "";
 
         public void Execute(IRequestContext context) {
-            string selfLink; if (ErrorContext.s()) { ErrorContext.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
+            string selfLink; if (Util.s()) { Util.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
             // An empty response is treated as no result and throws before any parsing. A non-empty
             // response is loaded into a new cache reader and parsed as a contact entry.
-            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (ErrorContext.fY(response)) { throw ErrorFactory2.j("ContactGetException", "No results were returned."); }
+            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (Util.fY(response)) { throw ApiErrorFactory.j("ContactGetException", "No results were returned."); }
             Reader = new FeedCacheSettings(); Reader.oc(true); Reader.ow("CacheContent=true"); Reader.oT(this.response); ParseFeed(context, ContactsFeedClient.KindContact, false);
         }
 
         public string GetDescription() {
-            DescriptionBuilder k = new DescriptionBuilder();
+            TextBuilder k = new TextBuilder();
             k.bH("<mirorel:info desc='Gets a Google contact.'>"); k.bH(GoogleServiceBase.NamespaceDeclarationXml); k.bH(GoogleServiceBase.AuthTokenInputXml); k.bH(GoogleServiceBase.EmailInputXml); k.bH(GoogleServiceBase.PasswordInputXml);
             k.bH("<input name=selflink                     desc='The self link of the contact to get.'  req=true/>");
             k.bH("<input name=userdefinedfields            desc='Comma separated list of the user defined fields to return. Use &apos;ALL&apos; to fetch all user defined fields.'  def='ALL' />");

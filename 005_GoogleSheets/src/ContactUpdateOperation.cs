@@ -10,9 +10,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (ErrorContext.s())
+			if (Util.s())
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			this.agt = context;
 
@@ -23,9 +23,9 @@ namespace GoogleSheets
 			// The existing entry is read first so that fields the caller leaves out keep their
 			// current values in the document sent back.
 			string response = this.SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, editLink, "3.0");
-			if (ErrorContext.fY(response))
+			if (Util.fY(response))
 			{
-				throw ErrorFactory2.j("ContactUpdateException", "The contact specified cannot be found.");
+				throw ApiErrorFactory.j("ContactUpdateException", "The contact specified cannot be found.");
 			}
 			// The fetched entry is loaded into the reader so ParseContact can build the contact
 			// from the "/entry" node.
@@ -35,10 +35,10 @@ namespace GoogleSheets
 			this.Reader.oT(response);
 			ContactEntry contact = this.ParseContact(context, "/entry");
 			string etag = context.HY("etag");
-			JsonObjectMap headers = new JsonObjectMap();
+			ObjectMap headers = new ObjectMap();
 			// With no etag the header is "*", which matches any version and overwrites changes
 			// made by others. A real etag makes the server reject a stale update.
-			if (!ErrorContext.fY(etag))
+			if (!Util.fY(etag))
 			{
 				headers.p("If-Match", etag);
 			}
@@ -61,7 +61,7 @@ namespace GoogleSheets
 				// no name through this path.
 				if (fullName.Equals(""))
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "The name of the contact must be specified.");
+					throw ApiErrorFactory.j("ContactUpdateException", "The name of the contact must be specified.");
 				}
 				contact.SetFullName(fullName);
 				contact.SetNamePrefix("");
@@ -75,9 +75,9 @@ namespace GoogleSheets
 				// Giving any name part but leaving every one of them null or empty counts as
 				// clearing the name, and is refused. Parts that aren't supplied keep their stored
 				// values.
-				if (ErrorContext.fY(namePrefix) && ErrorContext.fY(givenName) && ErrorContext.fY(additionalName) && ErrorContext.fY(familyName) && ErrorContext.fY(nameSuffix))
+				if (Util.fY(namePrefix) && Util.fY(givenName) && Util.fY(additionalName) && Util.fY(familyName) && Util.fY(nameSuffix))
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "The name of the contact must be specified.");
+					throw ApiErrorFactory.j("ContactUpdateException", "The name of the contact must be specified.");
 				}
 				if (namePrefix != null)
 				{
@@ -161,7 +161,7 @@ namespace GoogleSheets
 				// index. Extra types with no value are ignored.
 				if (i >= eventTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of Event Types and Event Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Event Types and Event Values");
 				}
 				EventType eventType = EventType.Parse(context.HY("eventtype#" + (i + 1)));
 				// The stored fields of a type are removed only the first time that type appears.
@@ -172,7 +172,7 @@ namespace GoogleSheets
 					contact.RemoveCustomFieldsOfType(eventType);
 					seenKeys.Add(eventType);
 				}
-				if (!ErrorContext.fY(eventValue))
+				if (!Util.fY(eventValue))
 				{
 					contact.AddCustomField(eventValue, eventType);
 				}
@@ -191,7 +191,7 @@ namespace GoogleSheets
 				string email = context.HY("emailaddress#" + (i + 1));
 				if (i >= emailTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of Email Types and Email Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Email Types and Email Values");
 				}
 				EmailAddressType emailType = EmailAddressType.Parse(context.HY("emailaddresstype#" + (i + 1)));
 				if (!seenKeys.Contains(emailType))
@@ -220,7 +220,7 @@ namespace GoogleSheets
 				string phone = context.HY("phonenumber#" + (i + 1));
 				if (i >= phoneTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values");
 				}
 				PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY("phonenumbertype#" + (i + 1)));
 				if (!seenKeys.Contains(phoneType))
@@ -247,7 +247,7 @@ namespace GoogleSheets
 				string address = context.HY("address#" + (i + 1));
 				if (i >= addressTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of Address Types and Address Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Address Types and Address Values");
 				}
 				// Address types are parsed with the e-mail type parser, so addresses accept the
 				// e-mail type values.
@@ -288,7 +288,7 @@ namespace GoogleSheets
 				string relation = context.HY(relationKey + "#" + (i + 1));
 				if (i >= relationTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of Relation Types and Relation Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Relation Types and Relation Values");
 				}
 				RelationType relationType = RelationType.Parse(context.HY("relationtype#" + (i + 1)));
 				if (!seenKeys.Contains(relationType))
@@ -310,7 +310,7 @@ namespace GoogleSheets
 				string website = context.HY("website#" + (i + 1));
 				if (i >= websiteTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of Website Types and Website Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Website Types and Website Values");
 				}
 				WebsiteType websiteType = WebsiteType.Parse(context.HY("websitetype#" + (i + 1)));
 				if (!seenKeys.Contains(websiteType))
@@ -337,7 +337,7 @@ namespace GoogleSheets
 				string im = context.HY("im#" + (i + 1));
 				if (i >= imTypeCount)
 				{
-					throw ErrorFactory2.j("ContactUpdateException", "You must specify an equal number of IM Types and IM Values");
+					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of IM Types and IM Values");
 				}
 				ImProtocol protocol = ImProtocol.Parse(context.HY("imtype#" + (i + 1)));
 				if (!seenKeys.Contains(protocol))
@@ -366,7 +366,7 @@ namespace GoogleSheets
 			for (int i = 0; i < groupCount; i++)
 			{
 				string group = context.HY("group#" + (i + 1));
-				if (!ErrorContext.fY(group))
+				if (!Util.fY(group))
 				{
 					contact.AddGroupMembership(group);
 				}
@@ -382,7 +382,7 @@ namespace GoogleSheets
 			// which only need at least as many types as values.
 			if (userDefinedNameCount != userDefinedValueCount)
 			{
-				throw ErrorFactory2.j("ContactUpdateException", "The UserDefinedName count must equal the UserDefinedValue count.");
+				throw ApiErrorFactory.j("ContactUpdateException", "The UserDefinedName count must equal the UserDefinedValue count.");
 			}
 			seenKeys.Clear();
 			for (int i = 0; i < userDefinedNameCount; i++)
@@ -404,7 +404,7 @@ namespace GoogleSheets
 			int propertyTypeCount = context.Ha("extendedpropertytype");
 			if (propertyNameCount != propertyValueCount)
 			{
-				throw ErrorFactory2.j("ContactUpdateException", "The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+				throw ApiErrorFactory.j("ContactUpdateException", "The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 			}
 			seenKeys.Clear();
 			for (int i = 0; i < propertyNameCount; i++)
@@ -437,7 +437,7 @@ namespace GoogleSheets
 
 		public string GetInfo()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Updates a Google contact.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.AuthTokenInputXml);

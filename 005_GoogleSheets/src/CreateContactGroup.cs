@@ -16,15 +16,15 @@ namespace GoogleSheets
       ExtendedPropertyType propertyType;
       string authToken,response,selfLinkPath,editLinkPath;
       string[] linkValue;
-      if(ErrorContext.s())
-         ErrorContext.OU(context,null);
+      if(Util.s())
+         Util.OU(context,null);
 
       // parse input
       agt=context;
       string groupName=context.HY("group");
       // An absent or empty group name is rejected before any request is sent.
       if(groupName==null  ||  groupName.Equals(""))
-        throw ErrorFactory2.j("ContactGroupCreate","The name of the group must be specified.");
+        throw ApiErrorFactory.j("ContactGroupCreate","The name of the group must be specified.");
 
       ContactGroup group=new ContactGroup();
       group.SetTitle(groupName);
@@ -36,7 +36,7 @@ namespace GoogleSheets
       // Names and values are paired by index, so their counts must match; types may be fewer than
       // names.
       if(nameCount!=valueCount)
-        throw ErrorFactory2.j("ContactGroupCreate","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+        throw ApiErrorFactory.j("ContactGroupCreate","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 
       for(index=0;index<nameCount;++index)
       {
@@ -78,7 +78,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Creates a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

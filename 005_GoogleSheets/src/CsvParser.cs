@@ -18,7 +18,7 @@ namespace GoogleSheets
 		/// </summary>
 		public CsvParser(ICsvSink sink, string delimiter, bool trimValues, char lineTerminator)
 		{
-			if (ErrorContext.fY(delimiter))
+			if (Util.fY(delimiter))
 			{
 				delimiter = ",";
 			}
@@ -424,7 +424,7 @@ namespace GoogleSheets
 
 		private ICsvSink sink = null;
 
-		private DescriptionBuilder buffer = new DescriptionBuilder();
+		private TextBuilder buffer = new TextBuilder();
 
 		private int contentLength = 0;
 	}

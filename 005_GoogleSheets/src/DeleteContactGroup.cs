@@ -8,15 +8,15 @@ namespace GoogleSheets
   {
     public   void Execute(IRequestContext context)
     {
-      if(ErrorContext.s())
-        ErrorContext.OU(context,null);
+      if(Util.s())
+        Util.OU(context,null);
 
       UpdateContact(context);
     }
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Deletes a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

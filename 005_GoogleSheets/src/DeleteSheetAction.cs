@@ -14,32 +14,32 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEcontext) 	{ //main 
             OlE_caller = olEcontext;
-			JsonWriter ojDcxt = olEcontext.lo();
+			Item ojDcxt = olEcontext.lo();
 
-			ErrorContext.az(olEcontext.lG(), ojDcxt, false);
+			Util.az(olEcontext.lG(), ojDcxt, false);
 
             string sSheetId = olEcontext.HY("Sheetid");
             // Both ids are required; the request cannot name a sheet without them.
-            if (ErrorContext.fY(sSheetId)) {
+            if (Util.fY(sSheetId)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SheetId");
             }
 
             string sSpreadsheetid =  olEcontext.HY("spreadsheetid");       
-            if (ErrorContext.fY(sSpreadsheetid)) {
+            if (Util.fY(sSpreadsheetid)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
             }
 
 
 
              //ok - build the request 
-            DescriptionBuilder sb = new DescriptionBuilder();
+            TextBuilder sb = new TextBuilder();
             sb.bH("{\"requests\": [{\"deleteSheet\": {");
             // Passed unquoted so the id goes into the JSON as a number.
             sb.bH(SheetsFormatter.BuildJsonPair("sheetId", sSheetId, false));
             sb.bH("}}]}");
 
 
-            string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
+            string sEndpoint = Util.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
             ojDcxt.YT("url", sEndpoint);
             ojDcxt.YT("requesttype", "POST");
             ojDcxt.YT("postdata", sb.ToString());
@@ -53,7 +53,7 @@ namespace GoogleSheets {
       /// <summary>
       /// Clears the returned data and reports only Success=true.
       /// </summary>
-      public void OnResponse(JsonWriter oDResultOfFirstNode) {
+      public void OnResponse(Item oDResultOfFirstNode) {
             OlE_caller.lM().HJ("*");
             OlE_caller.ar("Success", "true");
             OlE_caller.le();

@@ -7,7 +7,7 @@ namespace GoogleSheets{
 	/// </summary>
 	class DocsRenameCommand:DocsServiceBase,IApiMethod{
 		public string GetInfo(){
-			DescriptionBuilder info = new DescriptionBuilder();
+			TextBuilder info = new TextBuilder();
 			info.AppendLine("<mirorel:info desc='Search all the entries of a particular feed for a specific string.'>");
 			info.AppendLine(NamespaceDeclarationXml);
 			info.AppendLine(AuthTokenInputXml);
@@ -23,20 +23,20 @@ namespace GoogleSheets{
 		}
 
 		public void Execute(IRequestContext context){
-			if (!ErrorContext.IsInitialized()) {
-				ErrorContext.Initialize(context, null);
+			if (!Util.IsInitialized()) {
+				Util.Initialize(context, null);
 			}
 			Config = context;
 			string authToken = GetAuthToken(context, DocumentKindTerm);
 			string url = DefaultFeedUrl;
 			// Accepts a bare id or a full https entry URL.
 			string id = ExtractId(context.GetInput("id"));
-			url = url + "/" + ErrorContext.UrlEncode(id);
+			url = url + "/" + Util.UrlEncode(id);
 			string newName = context.GetInput("newname");
 			string etag = context.GetInput("etag");
 			string response = null;
 			try {
-				JsonObjectMap headers = new JsonObjectMap();
+				ObjectMap headers = new ObjectMap();
 				// If the etag is stale, the server rejects the update and the exception below
 				// surfaces. No retry is attempted.
 				headers.Add("If-Match", etag);
@@ -44,7 +44,7 @@ namespace GoogleSheets{
 			} catch (ApiException ex) {
 				// response is still null when the send throws, so this branch never fires. The
 				// exception is what gets wrapped.
-				if (!ErrorContext.IsNullOrEmpty(response)) {
+				if (!Util.IsNullOrEmpty(response)) {
 					throw new ParameterMissingException(response);
 				}
 				throw new ParameterMissingException(ex);
@@ -83,7 +83,7 @@ namespace GoogleSheets{
 			if (value == null) {
 				id = null;
 			} else if (value.StartsWith("https://")) {
-				string decoded = ErrorContext.UrlDecode(value);
+				string decoded = Util.UrlDecode(value);
 				string[] parts = decoded.Split(new char[] { '/' });
 				string last = parts[parts.Length - 1];
 				// The decoded text is searched, so "%3A" counts as ':' here.

@@ -19,10 +19,10 @@ namespace GoogleSheets
 			bool isfolder;
 			string d;
 			string response;
-			JsonObjectMap param;
-			if(ErrorContext.s())
+			ObjectMap param;
+			if(Util.s())
 			{
-				ErrorContext.OU(l, null);
+				Util.OU(l, null);
 			}
 			agt = l;
 
@@ -30,31 +30,31 @@ namespace GoogleSheets
 			name = l.HY("name");
 			
 			// At least one of name or id is needed; only name is passed to the lookup below.
-			if( (ErrorContext.fY(name)) && (ErrorContext.fY(id)) )
-				throw ErrorFactory2.j("DocsDeleteException", "You must specify either name or Id.");
+			if( (Util.fY(name)) && (Util.fY(id)) )
+				throw ApiErrorFactory.j("DocsDeleteException", "You must specify either name or Id.");
 	
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
 			
 			// isfolder defaults to false and is passed to the lookup to choose between folders and
 			// documents.
-			isfolder = ErrorContext.Ys(l.HY("isfolder"), false);
+			isfolder = Util.Ys(l.HY("isfolder"), false);
 
 			// get document id
 			d = FindEntryId(l, name, isfolder);
 			
 			// rfc 2616 section 10.2.5 DELETE (ON SUCCESS) we don't have an etag to match (weak 
 			// validator) so we want to delete the document regardless of the version
-			uri = uri + "/" + ErrorContext.fV(d) + "?delete=true";
+			uri = uri + "/" + Util.fV(d) + "?delete=true";
 			
 			// use DELETE
 			response = null;
 			try
 			{
-				param = new JsonObjectMap();
+				param = new ObjectMap();
 				// With no etag the If-Match header is "*", which matches any version; a given etag
 				// limits the delete to that version.
-				if(ErrorContext.fY(l.HY("etag")))
+				if(Util.fY(l.HY("etag")))
 				{
 					param.p("If-Match", "*");
 				}
@@ -66,7 +66,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!ErrorContext.fY(response))
+				if(!Util.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}
@@ -85,7 +85,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			var sbXml = new DescriptionBuilder();
+			var sbXml = new TextBuilder();
 			sbXml.bH("<mirorel:info desc='Deletes the specified document from Google Docs.'>");
 			sbXml.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			sbXml.bH(GoogleServiceBase.AuthTokenInputXml);

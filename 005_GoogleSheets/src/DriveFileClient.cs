@@ -49,32 +49,32 @@ namespace GoogleSheets {
 
     private ItemList requestParams = new ItemList();
 
-    private FacebookUrlEncoder reservedTextA = new FacebookUrlEncoder();
-    private FacebookUrlEncoder filesPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder downloadTempFile = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionIv = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionKey = new FacebookUrlEncoder();
-    private FacebookUrlEncoder encryptionPassword = new FacebookUrlEncoder();
-    private FacebookUrlEncoder docsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder drawingsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder sheetsExportFormat = new FacebookUrlEncoder();
-    private FacebookUrlEncoder slidesExportFormat = new FacebookUrlEncoder();
+    private StringHolder reservedTextA = new StringHolder();
+    private StringHolder filesPageToken = new StringHolder();
+    private StringHolder downloadTempFile = new StringHolder();
+    private StringHolder encryptionIv = new StringHolder();
+    private StringHolder encryptionKey = new StringHolder();
+    private StringHolder encryptionPassword = new StringHolder();
+    private StringHolder docsExportFormat = new StringHolder();
+    private StringHolder drawingsExportFormat = new StringHolder();
+    private StringHolder sheetsExportFormat = new StringHolder();
+    private StringHolder slidesExportFormat = new StringHolder();
     private LocalFilePathHolder localFilePath = new LocalFilePathHolder();
-    private FacebookUrlEncoder reservedTextB = new FacebookUrlEncoder();
-    private FacebookUrlEncoder permissionsPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder rawRequest = new FacebookUrlEncoder();
-    private FacebookUrlEncoder rawResponse = new FacebookUrlEncoder();
+    private StringHolder reservedTextB = new StringHolder();
+    private StringHolder permissionsPageToken = new StringHolder();
+    private StringHolder rawRequest = new StringHolder();
+    private StringHolder rawResponse = new StringHolder();
     private ByteBuffer contentBytes = new ByteBuffer();
-    private FacebookUrlEncoder folderPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder uploadSessionUrl = new FacebookUrlEncoder();
-    private FacebookUrlEncoder teamDriveId = new FacebookUrlEncoder();
-    private FacebookUrlEncoder teamDrivesPageToken = new FacebookUrlEncoder();
-    private FacebookUrlEncoder tempPath = new FacebookUrlEncoder();
+    private StringHolder folderPageToken = new StringHolder();
+    private StringHolder uploadSessionUrl = new StringHolder();
+    private StringHolder teamDriveId = new StringHolder();
+    private StringHolder teamDrivesPageToken = new StringHolder();
+    private StringHolder tempPath = new StringHolder();
     private IDriveEventListener listener = null;
     private IStream downloadStream = null;
     private IStream uploadStream = null;
 
-    private FacebookUrlEncoder hostName = new FacebookUrlEncoder();
+    private StringHolder hostName = new StringHolder();
 
     private StructuredWriter requestWriter;
 
@@ -82,7 +82,7 @@ namespace GoogleSheets {
 
     private bool multiRequest;
 
-    private FacebookUrlEncoder reservedTextC = new FacebookUrlEncoder();
+    private StringHolder reservedTextC = new StringHolder();
 
     private int totalChunks;
 
@@ -188,13 +188,11 @@ namespace GoogleSheets {
     }
 
     public ItemList GetListedFiles() {
-      ItemList aa = listedFiles;
-      return aa;
+      return listedFiles;
     }
 
     public int GetEncryptionAlgorithm() {
-      int aa = encryptionAlgorithm;
-      return aa;
+      return encryptionAlgorithm;
     }
 
     public void SetEncryptionAlgorithm(int aa) {
@@ -225,14 +223,13 @@ namespace GoogleSheets {
     }
 
     public int GetListResourcesMode() {
-      int aa = listResourcesMode;
-      return aa;
+      return listResourcesMode;
     }
 
     public void SetListResourcesMode(int aa) {
       bool ab = aa >= 0 && !(aa > 2);
       if (!ab) {
-        throw new ApiException2(202, "ListResourcesMode must be set to 0, 1, or 2.");
+        throw new ComponentException(202, "ListResourcesMode must be set to 0, 1, or 2.");
       }
       listResourcesMode = aa;
     }
@@ -260,40 +257,37 @@ namespace GoogleSheets {
     }
 
     public int GetMaxPermissionResults() {
-      int aa = maxPermissionResults;
-      return aa;
+      return maxPermissionResults;
     }
 
     public void SetMaxPermissionResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 100);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxPermissionResults are -1 and 1-100 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxPermissionResults are -1 and 1-100 (inclusive).");
       }
       maxPermissionResults = aa;
     }
 
     public int GetMaxResults() {
-      int aa = maxResults;
-      return aa;
+      return maxResults;
     }
 
     public void SetMaxResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 1000);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxResults are -1 and 1-1000 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxResults are -1 and 1-1000 (inclusive).");
       }
       maxResults = aa;
     }
 
     public int GetMaxTeamDriveResults() {
-      int aa = maxTeamDriveResults;
-      return aa;
+      return maxTeamDriveResults;
     }
 
     public void SetMaxTeamDriveResults(int aa) {
       bool ab = (aa == -1 || aa >= 1) && !(aa > 100);
       if (!ab) {
-        throw new ApiException2(202, "Valid values for MaxTeamDriveResults are -1 and 1-100 (inclusive).");
+        throw new ComponentException(202, "Valid values for MaxTeamDriveResults are -1 and 1-100 (inclusive).");
       }
       maxTeamDriveResults = aa;
     }
@@ -312,13 +306,11 @@ namespace GoogleSheets {
     }
 
     public ItemList GetPermissionItems() {
-      ItemList aa = permissionItems;
-      return aa;
+      return permissionItems;
     }
 
     public ItemList GetQueryFilters() {
-      ItemList aa = queryFilters;
-      return aa;
+      return queryFilters;
     }
 
     public byte[] GetContentBytes() {
@@ -340,8 +332,7 @@ namespace GoogleSheets {
     }
 
     public ItemList GetResourceItems() {
-      ItemList aa = resourceItems;
-      return aa;
+      return resourceItems;
     }
 
     public string GetTeamDrivesPageToken() {
@@ -354,8 +345,7 @@ namespace GoogleSheets {
     }
 
     public ItemList GetTeamDriveItems() {
-      ItemList aa = teamDriveItems;
-      return aa;
+      return teamDriveItems;
     }
 
     public string GetTempPath() {
@@ -415,7 +405,7 @@ namespace GoogleSheets {
 
     protected internal override string ResolveSetting(RequestArguments aa) {
       int ab;
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       JsonNode ae;
       bool ag = !aa.p("CanCreateTeamDrives") || !aa.O();
@@ -490,7 +480,7 @@ namespace GoogleSheets {
                       ab = aa.K();
                       ag = ab >= 0 && ab < resourceItems.g();
                       if (!ag) {
-                        throw new ApiException2(629, "Invalid index.");
+                        throw new ComponentException(629, "Invalid index.");
                       }
                       return ((FileResource)(resourceItems.p(ab))).C();
                     }
@@ -552,9 +542,9 @@ namespace GoogleSheets {
                                   ab = aa.K();
                                   ag = ab >= 0 && ab < resourceItems.g();
                                   if (!ag) {
-                                    throw new ApiException2(629, "Invalid index.");
+                                    throw new ComponentException(629, "Invalid index.");
                                   }
-                                  ac = new FacebookUrlEncoder();
+                                  ac = new StringHolder();
                                   GetNormalizedFileName(((FileResource)(resourceItems.p(ab))), ac);
                                   return ac.W();
                                 }
@@ -562,7 +552,7 @@ namespace GoogleSheets {
                                 if (!ag) {
                                   ag = lX();
                                   if (!ag) {
-                                    throw new ApiException2(631, "You must set TransferredRequest to On first.");
+                                    throw new ComponentException(631, "You must set TransferredRequest to On first.");
                                   }
                                   ag = !aa.O();
                                   if (!ag) {
@@ -574,7 +564,7 @@ namespace GoogleSheets {
                                   if (!ag) {
                                     ag = lX();
                                     if (!ag) {
-                                      throw new ApiException2(631, "You must set TransferredRequest to On first.");
+                                      throw new ComponentException(631, "You must set TransferredRequest to On first.");
                                     }
                                     ag = !aa.O();
                                     if (!ag) {
@@ -800,7 +790,7 @@ namespace GoogleSheets {
     // Deletes a file or folder.
     public void DeleteFile(string aa) {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/files");
       ab.q('/');
       ab.Nd(aa);
@@ -811,7 +801,7 @@ namespace GoogleSheets {
     // Deletes a team drive.
     public void DeleteTeamDrive(string aa) {
       RequireValue(aa, "Must specify a team drive Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/teamdrives");
       ab.q('/');
       ab.Nd(aa);
@@ -824,13 +814,13 @@ namespace GoogleSheets {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
       FileResource ac = new FileResource();
       this.LoadResource(aa, ac);
-      FacebookUrlEncoder ad, ae, af, ag;
+      StringHolder ad, ae, af, ag;
       bool ah = !(ac.EC() == 1);
       if (!ah) {
-        throw new ApiException2(636, "The specified resource is a folder and cannot be downloaded.");
+        throw new ComponentException(636, "The specified resource is a folder and cannot be downloaded.");
       }
-      ad = new FacebookUrlEncoder();
-      ae = new FacebookUrlEncoder();
+      ad = new StringHolder();
+      ae = new StringHolder();
       ad.K(ab);
       ah = !(ad.s() == 0);
       if (!ah) {
@@ -841,8 +831,8 @@ namespace GoogleSheets {
       if (!ah) {
         ah = !(localFilePath.u() > 0 && ae.s() > 0);
         if (!ah) {
-          af = new FacebookUrlEncoder();
-          ag = new FacebookUrlEncoder();
+          af = new StringHolder();
+          ag = new StringHolder();
           af.K(localFilePath.W());
           ag.Nh(ae);
           af.j();
@@ -897,13 +887,13 @@ namespace GoogleSheets {
     public void FilterByParentIds(string aa) {
       StringList ab = new StringList();
       this.SplitList(aa, ",", ab);
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       bool ae = !(ab.C() == 0);
       if (!ae) {
-        throw new ApiException2(202, "Must supply at least one folder Id when calling this method.");
+        throw new ComponentException(202, "Must supply at least one folder Id when calling this method.");
       }
-      ac = new FacebookUrlEncoder();
+      ac = new StringHolder();
       ad = 0;
       while (ad < ab.C()) {
         ae = ad <= 0;
@@ -922,7 +912,7 @@ namespace GoogleSheets {
     // Generates a list of all of the permissions set on a file or folder on Google Sheets.
     public void ListPermissions(string aa) {
       RequireValue(aa, "Must specify a file, folder, or team drive Id when calling this method.");
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/drive/v3/files");
       ab.q('/');
       ab.Nd(aa);
@@ -1024,18 +1014,18 @@ namespace GoogleSheets {
       int ab = 0;
       while (ab < permissionItems.g()) {
         PermissionResource ac = ((PermissionResource)(permissionItems.p(ab)));
-        FacebookUrlEncoder ae;
+        StringHolder ae;
         try {
           this.ApplyPermission(aa, ac);
         }
         catch (System.Exception ad) {
           multiRequest = false;
-          ae = new FacebookUrlEncoder();
+          ae = new StringHolder();
           ae.K("The following error occurred while processing the Permission item at index ");
           ae.E(ab);
           ae.j(": ");
-          ae.j(ApiException2.A(ad));
-          throw new ApiException2(ApiException2.p(ad), ae.W());
+          ae.j(ComponentException.A(ad));
+          throw new ComponentException(ComponentException.p(ad), ae.W());
         }
         ab++;
       }
@@ -1047,14 +1037,14 @@ namespace GoogleSheets {
     public void RemoveResource(string aa) {
       RequireValue(aa, "Must specify a resource Id when calling this method.");
       FileResource ab = FindResource(aa);
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       bool ad = ab != null;
       if (!ad) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K("Could not find an item in the Resource");
         ac.j("s collection property");
         ac.j(" with the specified resource Id.");
-        throw new ApiException2(627, ac.W());
+        throw new ComponentException(627, ac.W());
       }
       UploadResource("", "", ab, true);
     }
@@ -1077,13 +1067,13 @@ namespace GoogleSheets {
 
     private void ApplyPermission(string aa, PermissionResource ab) {
       int ac = ab.B();
-      FacebookUrlEncoder ad, ae;
+      StringHolder ad, ae;
       int af;
       bool ag = !(ac == 0);
       if (!ag) {
       }
       else {
-        ad = new FacebookUrlEncoder();
+        ad = new StringHolder();
         ad.K("/drive/v3/files");
         ad.q('/');
         ad.Nd(aa);
@@ -1105,7 +1095,7 @@ namespace GoogleSheets {
           if (!ag) {
             SetParam(requestParams, "transferOwnership", "true");
           }
-          ae = new FacebookUrlEncoder();
+          ae = new StringHolder();
           requestWriter.WriteStartObject();
           FormatRole(ab.m(), ae);
           requestWriter.WritePropertyValue("role", ae.W(), 2);
@@ -1187,9 +1177,9 @@ namespace GoogleSheets {
     }
 
     private void DownloadContent(string aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
+      StringHolder ac = new StringHolder();
+      StringHolder ad = new StringHolder();
       bool af;
       try {
         ab.K("/drive/v3/files");
@@ -1209,7 +1199,7 @@ namespace GoogleSheets {
           }
           else {
             if (downloadStream != null) {
-              throw new ApiException2(642, "Resuming a download of an encrypted file to a stream is not supported.");
+              throw new ComponentException(642, "Resuming a download of an encrypted file to a stream is not supported.");
             }
             if (downloadTempFile.s() > 0) {
               B(true);
@@ -1245,7 +1235,7 @@ namespace GoogleSheets {
           }
           catch (System.Exception) {
             ClearRequestState();
-            throw new ApiException2(2801, "Error during decryption.");
+            throw new ComponentException(2801, "Error during decryption.");
           }
         }
         this.ClearRequestState();
@@ -1264,7 +1254,7 @@ namespace GoogleSheets {
 
     private void ExportContent(string aa, string ab) {
       this.CheckOverwrite();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       try {
         ac.K("/drive/v3/files");
         ac.q('/');
@@ -1309,7 +1299,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void GetCorpora(int aa, FacebookUrlEncoder ab) {
+    private void GetCorpora(int aa, StringHolder ab) {
       bool ac = !(aa == 3);
       if (!ac) {
         ab.K("user,allTeamDrives");
@@ -1331,19 +1321,19 @@ namespace GoogleSheets {
       }
     }
 
-    private void GetNormalizedFileName(FileResource aa, FacebookUrlEncoder ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+    private void GetNormalizedFileName(FileResource aa, StringHolder ab) {
+      StringHolder ac = new StringHolder();
+      StringHolder ad = new StringHolder();
       ab.K(aa.R());
       ac.K(aa.d());
-      FacebookUrlEncoder ae, af;
+      StringHolder ae, af;
       bool ag = ab.s() <= 0 || !(ac.s() > 0);
       if (!ag) {
         ResolveExportFormat(ac, ad);
         ag = ac.s() <= 0 || !(ad.s() > 0);
         if (!ag) {
-          ae = new FacebookUrlEncoder();
-          af = new FacebookUrlEncoder();
+          ae = new StringHolder();
+          af = new StringHolder();
           ae.Nh(ab);
           af.Nh(ad);
           ae.j();
@@ -1386,7 +1376,7 @@ namespace GoogleSheets {
       return ab;
     }
 
-    private void FormatRole(int aa, FacebookUrlEncoder ab) {
+    private void FormatRole(int aa, StringHolder ab) {
       bool ac = !(aa == 4);
       if (!ac) {
         ab.K("organizer");
@@ -1438,7 +1428,7 @@ namespace GoogleSheets {
       return ab;
     }
 
-    private void FormatPermissionType(int aa, FacebookUrlEncoder ab) {
+    private void FormatPermissionType(int aa, StringHolder ab) {
       bool ac = !(aa == 3);
       if (!ac) {
         ab.K("anyone");
@@ -1461,7 +1451,7 @@ namespace GoogleSheets {
     }
 
     private void FetchResource(string aa, FileResource ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K("/drive/v3/files");
       ac.q('/');
       ac.Nd(aa);
@@ -1470,17 +1460,17 @@ namespace GoogleSheets {
     }
 
     private void ListResources(bool aa) {
-      FacebookUrlEncoder ab, ac;
+      StringHolder ab, ac;
       bool ad = listResourcesScope < 2 || includeTeamDriveItems;
       if (!ad) {
-        throw new ApiException2(202, "IncludeTeamDriveItems must be True when ListResourcesScope is set to 2 or 3.");
+        throw new ComponentException(202, "IncludeTeamDriveItems must be True when ListResourcesScope is set to 2 or 3.");
       }
       ad = listResourcesScope != 2 || teamDriveId.s() != 0;
       if (!ad) {
-        throw new ApiException2(202, "TeamDrive must be set to a valid team drive Id when ListResourcesScope is set to 2.");
+        throw new ComponentException(202, "TeamDrive must be set to a valid team drive Id when ListResourcesScope is set to 2.");
       }
-      ab = new FacebookUrlEncoder();
-      ac = new FacebookUrlEncoder();
+      ab = new StringHolder();
+      ac = new StringHolder();
       ac.K(aa ? filesPageToken.W() : folderPageToken.W());
       SetParam(requestParams, "supportsTeamDrives", "true");
       GetCorpora(listResourcesScope, ab);
@@ -1544,7 +1534,7 @@ namespace GoogleSheets {
     }
 
     private void ParsePermissions() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K("/json/permissions");
       this.SetXPath(aa.W());
       int ab = this.GetXChildren().g();
@@ -1591,7 +1581,7 @@ namespace GoogleSheets {
     }
 
     private void ParseFiles(bool aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
       ab.K("/json/files");
       this.SetXPath(ab.W());
       int ac = this.GetXChildren().g();
@@ -1616,7 +1606,7 @@ namespace GoogleSheets {
     }
 
     private void ReadFile(string aa, FileResource ab) {
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       StringList ad;
       int ae, af;
       bool ag = !(ChildExists(aa, "/viewersCanCopyContent"));
@@ -1674,7 +1664,7 @@ namespace GoogleSheets {
       }
       ag = !(ChildExists(aa, "/parents"));
       if (!ag) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K(aa);
         ac.j("/parents");
         ad = new StringList();
@@ -1716,7 +1706,7 @@ namespace GoogleSheets {
     }
 
     private void ParseTeamDrives() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K("/json/teamDrives");
       this.SetXPath(aa.W());
       int ab = this.GetXChildren().g();
@@ -1735,11 +1725,11 @@ namespace GoogleSheets {
     }
 
     private void ReadTeamDrive(string aa, TeamDriveResource ab) {
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       int ad;
       bool ae = !(ChildExists(aa, "/capabilities"));
       if (!ae) {
-        ac = new FacebookUrlEncoder();
+        ac = new StringHolder();
         ac.K(aa);
         ac.j("/capabilities");
         ad = 0;
@@ -1817,9 +1807,9 @@ namespace GoogleSheets {
     }
 
     private void StartResumableSession(long aa, string ab, string ac) {
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
-      FacebookUrlEncoder ae = new FacebookUrlEncoder();
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder ad = new StringHolder();
+      StringHolder ae = new StringHolder();
+      StringHolder af = new StringHolder();
       af.K(co());
       ae.K(co());
       int ag;
@@ -1871,12 +1861,12 @@ namespace GoogleSheets {
 
     private void UploadResource(string aa, string ab, FileResource ac, bool ad) {
       this.CheckLocalFileReadable();
-      FacebookUrlEncoder ae = new FacebookUrlEncoder();
+      StringHolder ae = new StringHolder();
       bool af = false;
       long ag = GetUploadLength();
-      FacebookUrlEncoder ah, ai;
+      StringHolder ah, ai;
       int aj;
-      FacebookUrlEncoder ak;
+      StringHolder ak;
       bool al = ag <= 0 && uploadStream == null || encryptionPassword.s() <= 0 && encryptionKey.s() <= 0 && !(encryptionIv.s() > 0);
       if (!al) {
         this.CreateTempFile(ae);
@@ -1884,8 +1874,8 @@ namespace GoogleSheets {
         af = true;
         ag = GetFileLength(ae.W());
       }
-      ah = new FacebookUrlEncoder();
-      ai = new FacebookUrlEncoder();
+      ah = new StringHolder();
+      ai = new StringHolder();
       aj = cb();
       try {
         ah.K(lm());
@@ -1901,7 +1891,7 @@ namespace GoogleSheets {
         }
         al = !(ag == 0);
         if (!al) {
-          ak = new FacebookUrlEncoder();
+          ak = new StringHolder();
           ak.K("/drive/v3/files");
           al = !(ad);
           if (!al) {
@@ -1944,7 +1934,7 @@ namespace GoogleSheets {
     }
 
     private void SetTrashed(string aa, bool ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K("/drive/v3/files");
       ac.q('/');
       ac.Nd(aa);
@@ -1957,8 +1947,8 @@ namespace GoogleSheets {
       SendRequest(ac.W(), 7, requestWriter.GetBufferedText());
     }
 
-    private void ResolveExportFormat(FacebookUrlEncoder aa, FacebookUrlEncoder ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+    private void ResolveExportFormat(StringHolder aa, StringHolder ab) {
+      StringHolder ac = new StringHolder();
       int ad;
       bool ae = !(aa.d("application/vnd.google-apps.document"));
       if (!ae) {
@@ -2013,7 +2003,7 @@ namespace GoogleSheets {
                           aa.K("application/zip");
                         }
                         else {
-                          throw new ApiException2(202, "Invalid value set for DocsExportFormat setting.");
+                          throw new ComponentException(202, "Invalid value set for DocsExportFormat setting.");
                         }
                       }
                     }
@@ -2058,7 +2048,7 @@ namespace GoogleSheets {
                     aa.K("");
                   }
                   else {
-                    throw new ApiException2(202, "Invalid value set for DrawingsExportFormat setting.");
+                    throw new ComponentException(202, "Invalid value set for DrawingsExportFormat setting.");
                   }
                 }
               }
@@ -2121,7 +2111,7 @@ namespace GoogleSheets {
                               aa.K("application/zip");
                             }
                             else {
-                              throw new ApiException2(202, "Invalid value set for SheetsExportFormat setting.");
+                              throw new ComponentException(202, "Invalid value set for SheetsExportFormat setting.");
                             }
                           }
                         }
@@ -2164,7 +2154,7 @@ namespace GoogleSheets {
                             aa.K("text/plain");
                           }
                           else {
-                            throw new ApiException2(202, "Invalid value set for SlidesExportFormat setting.");
+                            throw new ComponentException(202, "Invalid value set for SlidesExportFormat setting.");
                           }
                         }
                       }
@@ -2221,7 +2211,7 @@ namespace GoogleSheets {
                 ag = ap;
               }
             }
-            throw new ApiException2(638, "Cannot open file \"" + i + "\" for reading.");
+            throw new ComponentException(638, "Cannot open file \"" + i + "\" for reading.");
           }
         }
         else {
@@ -2232,7 +2222,7 @@ namespace GoogleSheets {
             }
             catch (System.Exception ar) {
               af = ar;
-              throw new ApiException2(651, "Could not seek upload stream to StartByte.");
+              throw new ComponentException(651, "Could not seek upload stream to StartByte.");
             }
           }
         }
@@ -2242,7 +2232,7 @@ namespace GoogleSheets {
           try {
             this.UploadChunk(uploadStream != null ? uploadStream : ad, aa, ab, ac);
           }
-          catch (ApiException2) {
+          catch (ComponentException) {
             al = uploadStream != null || localFilePath.u() <= 0 && A(ac) <= 0 || ad == null;
             if (!al) {
               try {
@@ -2271,7 +2261,7 @@ namespace GoogleSheets {
                 ag = bd;
               }
             }
-            throw new ApiException2(640, "Upload was aborted by user.");
+            throw new ComponentException(640, "Upload was aborted by user.");
           }
         }
         startByte = 0;
@@ -2283,7 +2273,7 @@ namespace GoogleSheets {
             uploadStream.Close();
           }
           catch (System.Exception aj) {
-            throw new ApiException2(651, "Error when closing stream: " + ApiException2.A(aj));
+            throw new ComponentException(651, "Error when closing stream: " + ComponentException.A(aj));
           }
         }
         al = uploadStream != null || localFilePath.u() <= 0 && A(ac) <= 0 || ad == null;
@@ -2292,7 +2282,7 @@ namespace GoogleSheets {
             ad.Close();
           }
           catch (System.IO.IOException ak) {
-            throw new ApiException2(638, "Error when closing file: " + ApiException2.A(ak));
+            throw new ComponentException(638, "Error when closing file: " + ComponentException.A(ak));
           }
         }
       }
@@ -2315,10 +2305,10 @@ namespace GoogleSheets {
           catch (System.IO.IOException aj) {
             al = !(uploadStream != null);
             if (!al) {
-              throw new ApiException2(651, "Error when reading stream: " + ApiException2.A(aj));
+              throw new ComponentException(651, "Error when reading stream: " + ComponentException.A(aj));
             }
             else {
-              throw new ApiException2(639, "Error when reading file: " + ApiException2.A(aj));
+              throw new ComponentException(639, "Error when reading file: " + ComponentException.A(aj));
             }
           }
           ae.n(ah, ai);
@@ -2334,7 +2324,7 @@ namespace GoogleSheets {
         SendData(uploadSessionUrl.W(), 5, ae.W(), ae.d(), true);
         startByte = ab;
       }
-      catch (ApiException2) {
+      catch (ComponentException) {
         absoluteUrl = false;
         al = this.ReadResumeOffset() <= 0;
         if (!al) {
@@ -2388,7 +2378,7 @@ namespace GoogleSheets {
 
     private void ProcessEncryption(string aa, bool ab, byte[] ac, int ad, IStream ae) {
       HttpRequestWriter af = new HttpRequestWriter(null, dny);
-      FacebookUrlEncoder ag, ah;
+      StringHolder ag, ah;
       bool ai = !(ab);
       if (!ai) {
         ai = !(ae != null);
@@ -2422,8 +2412,8 @@ namespace GoogleSheets {
         af.Ol(this.GetEncryptionPassword());
       }
       else {
-        ag = new FacebookUrlEncoder();
-        ah = new FacebookUrlEncoder();
+        ag = new StringHolder();
+        ah = new StringHolder();
         DecodeBytes(encryptionIv.I(), ag);
         DecodeBytes(encryptionKey.I(), ah);
         af.O(ag.I());
@@ -2443,7 +2433,7 @@ namespace GoogleSheets {
       af.Oa(false);
     }
 
-    private int DecodeBytes(byte[] aa, FacebookUrlEncoder ab) {
+    private int DecodeBytes(byte[] aa, StringHolder ab) {
       int i = 0;
       Deflater j = new Deflater(null, new object());
       j.q(false);
@@ -2452,7 +2442,7 @@ namespace GoogleSheets {
       try {
         j.L();
       }
-      catch (ApiException2) {
+      catch (ComponentException) {
         ab.u(ApiClientBase.Y);
       }
       ab.u(j.v());
@@ -2461,62 +2451,62 @@ namespace GoogleSheets {
     }
 
     private SymmetricDecryptor CreateDecryptor() {
-      FacebookUrlEncoder i = new FacebookUrlEncoder();
-      FacebookUrlEncoder j;
-      j = new FacebookUrlEncoder();
+      StringHolder i = new StringHolder();
+      StringHolder j;
+      j = new StringHolder();
       DeriveKeyAndIv(i, j);
       SymmetricDecryptor k;
       bool ad = !(encryptionAlgorithm == 0);
       if (!ad) {
-        k = new CbcDecryptor128A(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
+        k = new AesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
       }
       else {
         ad = !(encryptionAlgorithm == 1);
         if (!ad) {
-          k = new CbcDecryptor64A(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+          k = new BlowfishDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
         }
         else {
           ad = !(encryptionAlgorithm == 2);
           if (!ad) {
-            k = new CbcDecryptor64B(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+            k = new Cast5Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
           }
           else {
             ad = !(encryptionAlgorithm == 3);
             if (!ad) {
-              k = new CbcDecryptor64C(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+              k = new DesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
             }
             else {
               ad = !(encryptionAlgorithm == 4);
               if (!ad) {
-                k = new CbcDecryptor64D(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                k = new IdeaDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
               }
               else {
                 ad = !(encryptionAlgorithm == 5);
                 if (!ad) {
-                  k = new CbcDecryptor64E(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                  k = new Rc2Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                 }
                 else {
                   ad = !(encryptionAlgorithm == 6);
                   if (!ad) {
-                    k = new CbcDecryptorNoBlock(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7);
+                    k = new Rc4Decryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7);
                   }
                   else {
                     ad = !(encryptionAlgorithm == 7);
                     if (!ad) {
-                      k = new CbcDecryptor64F(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                      k = new XxteaDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                     }
                     else {
                       ad = !(encryptionAlgorithm == 8);
                       if (!ad) {
-                        k = new CbcDecryptor64G(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
+                        k = new TripleDesDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 64);
                       }
                       else {
                         ad = !(encryptionAlgorithm == 9);
                         if (!ad) {
-                          k = new CbcDecryptor128B(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
+                          k = new TwofishDecryptor(i.I(), j.I(), System.Security.Cryptography.CipherMode.CBC, System.Security.Cryptography.PaddingMode.PKCS7, 128);
                         }
                         else {
-                          throw new ApiException2(2801, "Error when get decryptor.");
+                          throw new ComponentException(2801, "Error when get decryptor.");
                         }
                       }
                     }
@@ -2530,7 +2520,7 @@ namespace GoogleSheets {
       return k;
     }
 
-    private void DeriveKeyAndIv(FacebookUrlEncoder aa, FacebookUrlEncoder ab) {
+    private void DeriveKeyAndIv(StringHolder aa, StringHolder ab) {
       KeyDerivation i = new KeyDerivation();
       byte[] j = null;
       byte[] ad = null;
@@ -2615,12 +2605,12 @@ namespace GoogleSheets {
           ab.u(ad);
         }
         catch (System.Exception) {
-          throw new ApiException2(2801, "Error when get key and iv.");
+          throw new ComponentException(2801, "Error when get key and iv.");
         }
       }
     }
 
-    private void CreateTempFile(FacebookUrlEncoder aa) {
+    private void CreateTempFile(StringHolder aa) {
       LocalFile i = null;
       string j = "";
       i = LocalFile.O(tempPath.W());
@@ -2636,7 +2626,7 @@ namespace GoogleSheets {
         i = new LocalFile(this.GetLocalFilePath());
         ab = i.O();
         if (!ab) {
-          throw new ApiException2(638, "Cannot open file \"" + this.GetLocalFilePath() + "\" for reading.");
+          throw new ComponentException(638, "Cannot open file \"" + this.GetLocalFilePath() + "\" for reading.");
         }
       }
     }
@@ -2644,7 +2634,7 @@ namespace GoogleSheets {
     private void CheckOverwrite() {
       bool aa = overwrite || !new LocalFile(this.GetLocalFilePath()).O();
       if (!aa) {
-        throw new ApiException2(610, "LocalFile exists and Overwrite is set to False.");
+        throw new ComponentException(610, "LocalFile exists and Overwrite is set to False.");
       }
     }
 
@@ -2753,7 +2743,7 @@ namespace GoogleSheets {
     }
 
     private bool ReadBool() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K(this.GetXText());
       aa.m();
       bool ab = aa.d("true");
@@ -2761,14 +2751,14 @@ namespace GoogleSheets {
     }
 
     private long ReadLong() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       aa.K(this.GetXText());
       long ab = aa.g();
       return ab;
     }
 
     private void SelectIndexed(string aa, int ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K(aa);
       ac.j("/[");
       ac.E(ab);
@@ -2782,7 +2772,7 @@ namespace GoogleSheets {
     }
 
     private bool ChildExists(string aa, string ab) {
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ac = new StringHolder();
       ac.K(aa);
       ac.j(ab);
       bool ad = responseReader.MatchesPattern(ac.W());
@@ -2801,7 +2791,7 @@ namespace GoogleSheets {
           if (!ab) {
             ab = !(startByte > 0);
             if (!ab) {
-              throw new ApiException2(643, "DownloadTempFile must be specified when resuming download of an encrypted file.");
+              throw new ComponentException(643, "DownloadTempFile must be specified when resuming download of an encrypted file.");
             }
             this.CreateTempFile(downloadTempFile);
           }
@@ -2823,7 +2813,7 @@ namespace GoogleSheets {
     }
 
     private void SetContentRangeHeaders(long aa, string ab, long ac, long ad, long ae) {
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder af = new StringHolder();
       af.K("Content-Length: ");
       af.t(aa);
       af.j("\r\nContent-Range: bytes ");
@@ -2838,12 +2828,12 @@ namespace GoogleSheets {
     }
 
     private void MergeQueryFilters() {
-      FacebookUrlEncoder aa = new FacebookUrlEncoder();
+      StringHolder aa = new StringHolder();
       int ab = requestParams.g() - 1;
       DraftState ac;
       int ad;
       DraftState ae;
-      FacebookUrlEncoder af;
+      StringHolder af;
       bool ag;
       while (ab >= 0) {
         ac = ((DraftState)(requestParams.p(ab)));
@@ -2879,7 +2869,7 @@ namespace GoogleSheets {
             ag = A(ac.GetSecondaryText()) <= 0;
             if (!ag) {
               ae = ((DraftState)(requestParams.p(ad)));
-              af = new FacebookUrlEncoder();
+              af = new StringHolder();
               af.q('(');
               af.j(ae.GetSecondaryText());
               af.j(") and (");
@@ -2897,9 +2887,9 @@ namespace GoogleSheets {
       }
     }
 
-    private void BuildUrl(string aa, FacebookUrlEncoder ab) {
+    private void BuildUrl(string aa, StringHolder ab) {
       this.MergeQueryFilters();
-      FacebookUrlEncoder ac;
+      StringHolder ac;
       bool ad;
       int ae;
       DraftState af;
@@ -2916,7 +2906,7 @@ namespace GoogleSheets {
       }
       ab.j(aa);
       ab.h();
-      ac = new FacebookUrlEncoder();
+      ac = new StringHolder();
       ad = false;
       for (ae = 0; ae < requestParams.g(); ae++) {
         af = ((DraftState)(requestParams.p(ae)));
@@ -2952,7 +2942,7 @@ namespace GoogleSheets {
     }
 
     private void SendData(string aa, int ab, byte[] ac, int ad, bool ae) {
-      FacebookUrlEncoder af = new FacebookUrlEncoder();
+      StringHolder af = new StringHolder();
       try {
         BuildUrl(aa, af);
         this.Ew(af.W());
@@ -2970,8 +2960,8 @@ namespace GoogleSheets {
     }
 
     private void ExecuteRequest(int aa, bool ab) {
-      ApiException2 ac = null;
-      FacebookUrlEncoder ae;
+      ComponentException ac = null;
+      StringHolder ae;
       bool af;
       try {
         try {
@@ -2982,14 +2972,14 @@ namespace GoogleSheets {
           }
           this.Ek(aa);
         }
-        catch (ApiException2 ad) {
+        catch (ComponentException ad) {
           ac = ad;
         }
       }
       finally {
         this.tM("");
       }
-      ae = new FacebookUrlEncoder();
+      ae = new StringHolder();
       af = !(ac != null);
       if (!af) {
         GetResponseText(ae);
@@ -3021,7 +3011,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void ParseResponse(FacebookUrlEncoder aa) {
+    private void ParseResponse(StringHolder aa) {
       this.ResetResponseReader();
       bool ab = !(aa.s() == 0);
       if (!ab) {
@@ -3033,15 +3023,15 @@ namespace GoogleSheets {
       }
     }
 
-    private void ThrowApiError(FacebookUrlEncoder aa) {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
+    private void ThrowApiError(StringHolder aa) {
+      StringHolder ab = new StringHolder();
       this.ResetResponseReader();
       try {
         responseReader.SetOutputName(aa.W());
         responseReader.Process();
       }
-      catch (ApiException2) {
-        throw new ApiException2(605, aa.W());
+      catch (ComponentException) {
+        throw new ComponentException(605, aa.W());
       }
       try {
         responseReader.SetEngineText("/json/error/message");
@@ -3052,16 +3042,16 @@ namespace GoogleSheets {
       }
       bool ae = !(ab.NE("Invalid Credentials") || ab.NE("Login Required"));
       if (!ae) {
-        throw new ApiException2(602, ab.W());
+        throw new ComponentException(602, ab.W());
       }
       else {
-        throw new ApiException2(605, ab.W());
+        throw new ComponentException(605, ab.W());
       }
     }
 
     private int ReadResumeOffset() {
-      FacebookUrlEncoder ab = new FacebookUrlEncoder();
-      FacebookUrlEncoder ac = new FacebookUrlEncoder();
+      StringHolder ab = new StringHolder();
+      StringHolder ac = new StringHolder();
       ac.K(cQ());
       int ad;
       bool af = !(ac.z("308") > 0);
@@ -3083,7 +3073,7 @@ namespace GoogleSheets {
       return 605;
     }
 
-    private void GetResponseText(FacebookUrlEncoder aa) {
+    private void GetResponseText(StringHolder aa) {
       byte[] ab = cg();
       bool ac = !(BomMatcher.I(ab, utf8Bom));
       if (!ac) {
@@ -3113,7 +3103,7 @@ namespace GoogleSheets {
     }
 
     private void SetParam(ItemList aa, string ab, int ac) {
-      FacebookUrlEncoder ad = new FacebookUrlEncoder();
+      StringHolder ad = new StringHolder();
       ad.E(ac);
       SetParam(aa, ab, ad.W());
     }
@@ -3146,7 +3136,7 @@ namespace GoogleSheets {
 
     private void SplitValues(string aa, string ab, StringList ac, bool ad, bool ae, bool af) {
       StringTokenizer ag;
-      FacebookUrlEncoder ah;
+      StringHolder ah;
       bool ai = !(A(aa) == 0);
       if (!ai) {
       }
@@ -3154,7 +3144,7 @@ namespace GoogleSheets {
         ag = new StringTokenizer(aa, ab, false);
         ag.L(!ae);
         ac.K();
-        ah = new FacebookUrlEncoder();
+        ah = new StringHolder();
         while (ag.K()) {
           ah.K(ag.R());
           ai = !(ad);
@@ -3176,7 +3166,7 @@ namespace GoogleSheets {
       }
     }
 
-    private void JoinList(StringList aa, string ab, FacebookUrlEncoder ac) {
+    private void JoinList(StringList aa, string ab, StringHolder ac) {
       int ad;
       bool ae = !(aa.C() == 0);
       if (!ae) {
@@ -3199,22 +3189,22 @@ namespace GoogleSheets {
     private void RequireValue(string aa, string ab) {
       bool ac = (aa == null || A(aa) == 0);
        if (ac) {
-         throw new ApiException2(202, ab);
+         throw new ComponentException(202, ab);
        }
     }
 
-    private void AppendRawRequest(FacebookUrlEncoder aa) {
+    private void AppendRawRequest(StringHolder aa) {
       bool ad = lX();
       if (!ad) {
-        throw new ApiException2(631, "You must set TransferredRequest to On first.");
+        throw new ComponentException(631, "You must set TransferredRequest to On first.");
       }
       aa.j((base.J != null ? TextCodec.Ro(base.J) : "") + TextCodec.Ro(dsy.E()));
     }
 
-    private void AppendRawResponse(FacebookUrlEncoder aa) {
+    private void AppendRawResponse(StringHolder aa) {
       bool ab = lX();
       if (!ab) {
-        throw new ApiException2(631, "You must set TransferredRequest to On first.");
+        throw new ComponentException(631, "You must set TransferredRequest to On first.");
       }
       aa.j(cQ() + "\r\n" + cr() + "\r\n" + TextCodec.RA(cg()));
     }

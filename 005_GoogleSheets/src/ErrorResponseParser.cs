@@ -18,25 +18,25 @@ namespace GoogleSheets
 
     /// <summary> * List of all Error Codes.
     /// </summary>
-    private StringList2<string> errorCodes = null;
+    private GrowableList<string> errorCodes = null;
 
-    private StringList2<string> errorMessages = null;
+    private GrowableList<string> errorMessages = null;
 
-    protected internal StringList2<string> CodePaths = null;
+    protected internal GrowableList<string> CodePaths = null;
 
     /// <summary> * List of all Error Message Paths to extract error.
     /// </summary>
-    protected internal StringList2<string> MessagePaths = null;
+    protected internal GrowableList<string> MessagePaths = null;
 
     /// <summary> * List of all Throttling Patterns to look for.
     /// </summary>
-    protected internal StringList2<string> RetryPaths = null;
+    protected internal GrowableList<string> RetryPaths = null;
 
 		protected internal static readonly string DefaultErrorCode="500";
 
 		private string commonPath;
 
-		protected internal StringList2<NotFoundError> RetryRules;
+		protected internal GrowableList<NotFoundError> RetryRules;
 		public ErrorResponseParser(IRequestContext context) {
 			this.ParseSettings(context);
 		}
@@ -51,7 +51,7 @@ namespace GoogleSheets
       if (null != errorMessages)
       {
         string code = ErrorResponseParser.DefaultErrorCode;
-        DescriptionBuilder builder = new DescriptionBuilder();
+        TextBuilder builder = new TextBuilder();
         if(null != errorCodes){
 			code = errorCodes.K(0);
 			int count = (errorMessages.m() > errorCodes.m()) ? errorMessages.m() : errorCodes.m();
@@ -73,7 +73,7 @@ namespace GoogleSheets
 
     /// <summary> * This method checks if a throttling pattern is as per previous filtering.
     /// </summary>
-    public void MarkMatched(DescriptionBuilder path)
+    public void MarkMatched(TextBuilder path)
     {
       if (!(this.matching || (null != commonPath && !path.ToString().Equals(commonPath))))
       {
@@ -83,7 +83,7 @@ namespace GoogleSheets
 
     /// <summary> * This method retrieves the settings according to the ThrottlingPattern.
     /// </summary>
-    public void ProcessResponse(DescriptionBuilder path, string value)
+    public void ProcessResponse(TextBuilder path, string value)
     {
 	  if(this.matching){
 		string currentPath = path.ToString();
@@ -99,7 +99,7 @@ namespace GoogleSheets
       if (null != RetryPaths && RetryPaths.Contains(path))
       {
         NotFoundError rule = this.RetryRules.K(this.RetryPaths.IndexOf(path));
-        if (ErrorContext.YP(rule.h(), "CONTAINS"))
+        if (Util.YP(rule.h(), "CONTAINS"))
         {
           if (-1 < value.IndexOf(rule.E()))
           {
@@ -114,14 +114,14 @@ namespace GoogleSheets
       if (0 < value.Length && this.CodePaths.Contains(path))
       {
         if (null == this.errorCodes)
-          this.errorCodes = new StringList2<string>();
-        errorCodes.Add(ErrorContext.fT(value));
+          this.errorCodes = new GrowableList<string>();
+        errorCodes.Add(Util.fT(value));
       }
       if (0 < value.Length && this.MessagePaths.Contains(path))
       {
         if (null == this.errorMessages)
-          this.errorMessages = new StringList2<string>();
-        this.errorMessages.Add(ErrorContext.fT(value));
+          this.errorMessages = new GrowableList<string>();
+        this.errorMessages.Add(Util.fT(value));
       }
     }
 
@@ -130,9 +130,9 @@ namespace GoogleSheets
     /// </summary>
     private void ParseSettings(IRequestContext context)
     {
-      JsonWriter settings = context.lG();
+      Item settings = context.lG();
       if (0 < settings.HG("errormessagepath")) {
-		  this.MessagePaths = new StringList2<string>();
+		  this.MessagePaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errormessagepath"); i++) {
 			string path = settings.Yk("errormessagepath", i);
 			this.MessagePaths.Add(path);
@@ -140,7 +140,7 @@ namespace GoogleSheets
 
       }
       if (0 < settings.HG("errorcodepath")) {
-		  this.CodePaths = new StringList2<string>();
+		  this.CodePaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errorcodepath"); i++) {
 			this.CodePaths.Add(settings.Yk("errorcodepath", i));
 		}
@@ -151,20 +151,20 @@ namespace GoogleSheets
       }
       if (0 < settings.HG("errorretrypath") && settings.HG("errorretrypath") == settings.HG("errorretryvalue")) {
 		  string match = "EQUALS";
-		  if (!ErrorContext.fY(settings.Hr("retrymatch")) && ErrorContext.YP(settings.Hr("retrymatch"), "CONTAINS")) {
+		  if (!Util.fY(settings.Hr("retrymatch")) && Util.YP(settings.Hr("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
-		  this.RetryRules = new StringList2<NotFoundError>();
-		  this.RetryPaths = new StringList2<string>();
+		  this.RetryRules = new GrowableList<NotFoundError>();
+		  this.RetryPaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errorretrypath"); i++) {
 			NotFoundError rule = new NotFoundError("");
 			rule.u(settings.Yk("errorretrypath", i));
 			rule.y(settings.Yk("errorretryvalue", i));
 			if (settings.HG("errormaxreqretries") > i) {
-				rule.s(ErrorContext.YD(settings.Hr("errormaxreqretries"), -1));
+				rule.s(Util.YD(settings.Hr("errormaxreqretries"), -1));
 			}
 			if (settings.HG("errorretrywaittime") > i) {
-				rule.F(ErrorContext.YD(settings.Hr("errorretrywaittime"), -1));
+				rule.F(Util.YD(settings.Hr("errorretrywaittime"), -1));
 			}
 			rule.B(match);
 			this.RetryPaths.Add(rule.h());
@@ -178,7 +178,7 @@ namespace GoogleSheets
     /// @param paths
     /// @return  
     /// </summary>
-    private static string GetCommonPrefix(string initialValue, StringList2<string> paths)
+    private static string GetCommonPrefix(string initialValue, GrowableList<string> paths)
     {
       foreach (string path in paths) {
 		  if (null == initialValue) {
@@ -194,7 +194,7 @@ namespace GoogleSheets
 		  }
       }
 
-      if (ErrorContext.aM(initialValue, "/", true))
+      if (Util.aM(initialValue, "/", true))
       {
         initialValue = StringHelper.Substring(initialValue, 0, initialValue.Length - 1);
       }

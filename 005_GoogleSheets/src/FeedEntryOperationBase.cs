@@ -23,12 +23,12 @@ namespace GoogleSheets
 		/// </summary>
 		protected internal void WriteFeedOutputs(IRequestContext context, string title, string description, string response)
 		{
-			JsonObjectMap feedValues = new JsonObjectMap();
-			if (ErrorContext.fY(title))
+			ObjectMap feedValues = new ObjectMap();
+			if (Util.fY(title))
 			{
 				title = "Google Data Entry";
 			}
-			if (ErrorContext.fY(description))
+			if (Util.fY(description))
 			{
 				description = null;
 			}
@@ -42,8 +42,8 @@ namespace GoogleSheets
 			}
 			if (isEntry)
 			{
-				JsonObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
-				JsonEnumerator enumerator = attributes.F();
+				ObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
+				KeyEnumerator enumerator = attributes.F();
 				while (enumerator.HS())
 				{
 					string key = (string)enumerator.HQ();
@@ -68,8 +68,8 @@ namespace GoogleSheets
 					if (this.DataRequest.GetCurrentContent().ToLower().Equals("entry"))
 					{
 						entryCount++;
-						JsonObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
-						JsonEnumerator attributeEnumerator = entryAttributes.F();
+						ObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
+						KeyEnumerator attributeEnumerator = entryAttributes.F();
 						while (attributeEnumerator.HS())
 						{
 							string key = (string)attributeEnumerator.HQ();
@@ -82,7 +82,7 @@ namespace GoogleSheets
 						}
 						// Only feed values read before this entry are copied, so feed elements
 						// that come after the entries are not attached to them.
-						JsonEnumerator feedEnumerator = feedValues.F();
+						KeyEnumerator feedEnumerator = feedValues.F();
 						while (feedEnumerator.HS())
 						{
 							string key = (string)feedEnumerator.HQ();
@@ -107,7 +107,7 @@ namespace GoogleSheets
 			}
 		}
 
-		protected internal void WriteEntryList(IRequestContext context, ObjectList paths, string prefix, JsonObjectMap feedValues)
+		protected internal void WriteEntryList(IRequestContext context, ObjectList paths, string prefix, ObjectMap feedValues)
 		{
 			for (int i = 0; i < paths.R(); i++)
 			{
@@ -120,7 +120,7 @@ namespace GoogleSheets
 		/// after the parent's element name. Elements with text give "name#" values. Links give
 		/// "&lt;rel&gt;link" with the href.
 		/// </summary>
-		protected internal void WriteEntryField(IRequestContext context, string path, string prefix, JsonObjectMap feedValues)
+		protected internal void WriteEntryField(IRequestContext context, string path, string prefix, ObjectMap feedValues)
 		{
 			this.DataRequest.SetCurrentPath(path);
 			string name = this.DataRequest.GetCurrentContent();
@@ -139,21 +139,21 @@ namespace GoogleSheets
 					this.WriteLinkValues(context, path, namePrefix + name, feedValues);
 					this.WriteEntryList(context, this.DataRequest.SelectPaths(path, ""), this.DataRequest.GetCurrentContent(), feedValues);
 				}
-				else if (!ErrorContext.fY(this.DataRequest.GetCurrentText()))
+				else if (!Util.fY(this.DataRequest.GetCurrentText()))
 				{
 					if (feedValues == null)
 					{
-						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
+						context.ar(Util.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
-						feedValues.p(ErrorContext.fl(namePrefix + name), value);
+						feedValues.p(Util.fl(namePrefix + name), value);
 					}
 					this.WriteLinkValues(context, path, namePrefix + name, feedValues);
 				}
 				else if (name.Equals("link"))
 				{
-					JsonObjectMap attributes = this.DataRequest.ReadAttributes(path);
+					ObjectMap attributes = this.DataRequest.ReadAttributes(path);
 
 					if (attributes.ContainsKey("rel"))
 					{
@@ -181,11 +181,11 @@ namespace GoogleSheets
 					value = (string)attributes.O("href");
 					if (feedValues == null)
 					{
-						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
+						context.ar(Util.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
-						feedValues.p(ErrorContext.fl(namePrefix + name), value);
+						feedValues.p(Util.fl(namePrefix + name), value);
 					}
 				}
 				else
@@ -198,21 +198,21 @@ namespace GoogleSheets
 			}
 		}
 
-		protected internal void WriteLinkValues(IRequestContext context, string path, string name, JsonObjectMap feedValues)
+		protected internal void WriteLinkValues(IRequestContext context, string path, string name, ObjectMap feedValues)
 		{
-			JsonObjectMap attributes = this.DataRequest.ReadAttributes(path);
-			JsonEnumerator enumerator = attributes.F();
+			ObjectMap attributes = this.DataRequest.ReadAttributes(path);
+			KeyEnumerator enumerator = attributes.F();
 			while (enumerator.HS())
 			{
 				string attributeName = (string)enumerator.HQ();
 				string attributeValue = (string)attributes.O(attributeName);
 				if (feedValues == null)
 				{
-					context.ar(ErrorContext.fl(name + "_" + attributeName) + "#", attributeValue);
+					context.ar(Util.fl(name + "_" + attributeName) + "#", attributeValue);
 				}
 				else
 				{
-					string key = ErrorContext.fl(name + "_" + attributeName);
+					string key = Util.fl(name + "_" + attributeName);
 					// Feed-level attributes collect into lists, because the same attribute name
 					// can appear on several feed elements.
 					if (feedValues.O(key) != null)
@@ -224,7 +224,7 @@ namespace GoogleSheets
 					{
 						ObjectList values = new ObjectList();
 						values.Add(attributeValue);
-						feedValues.p(ErrorContext.fl(name + "_" + attributeName), values);
+						feedValues.p(Util.fl(name + "_" + attributeName), values);
 					}
 				}
 			}

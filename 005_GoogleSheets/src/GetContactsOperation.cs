@@ -16,7 +16,7 @@ namespace GoogleSheets
             int index;
             bool flag;
 
-            flag = !ErrorContext.s();
+            flag = !Util.s();
             if (!flag)
             {
                 throw new ParameterMissingException("Oops! This operation doesn't work in GAE platform.");
@@ -56,7 +56,7 @@ namespace GoogleSheets
         }
         public string GetDescription()
         {
-            DescriptionBuilder builder = new DescriptionBuilder();
+            TextBuilder builder = new TextBuilder();
             
             builder.bH("<mirorel:info desc='Get a list of Google Talk contacts.'>");
 

@@ -5,40 +5,40 @@ namespace GoogleSheets
 	/// Reads the people search JSON and emits one result row per person, flattening nested objects
 	/// into prefixed column names.
 	/// </summary>
-	class GooglePeopleSearch : ApiClientBase2, IApiMethod
+	class GooglePeopleSearch : GooglePlusServiceBase, IApiMethod
 	{
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !ErrorContext.s();
+			bool flag = !Util.s();
 			if (!flag)
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			agt = context;
 			// The query parameter is always appended first, so every later parameter can be joined
 			// with "&".
-			string url = ApiClientBase2.p + "people/";
+			string url = GooglePlusServiceBase.p + "people/";
 			string query = context.HY("query");
-			url = url + "?query=" + ErrorContext.fV(query);
+			url = url + "?query=" + Util.fV(query);
 			string language = context.HY("language");
 			// Optional parameters are appended only when the input is non-empty, so the service
 			// applies its own defaults otherwise.
-			flag = ErrorContext.fY(language);
+			flag = Util.fY(language);
 			if (!flag)
 			{
-				url = url + "&language=" + ErrorContext.fV(language);
+				url = url + "&language=" + Util.fV(language);
 			}
 			string maxResults = context.HY("maxresults");
-			flag = ErrorContext.fY(maxResults);
+			flag = Util.fY(maxResults);
 			if (!flag)
 			{
-				url = url + "&maxResults=" + ErrorContext.fV(maxResults);
+				url = url + "&maxResults=" + Util.fV(maxResults);
 			}
 			string pageToken = context.HY("pagetoken");
-			flag = ErrorContext.fY(pageToken);
+			flag = Util.fY(pageToken);
 			if (!flag)
 			{
-				url = url + "&pageToken=" + ErrorContext.fV(pageToken);
+				url = url + "&pageToken=" + Util.fV(pageToken);
 			}
 			string response = this.SendRequest(GoogleServiceBase.GetAction, null, null, url);
 			this.h = new JsonReader();
@@ -140,7 +140,7 @@ namespace GoogleSheets
 		}
 		public string GetDescription()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Search all public profiles.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.AuthTokenInputXml);

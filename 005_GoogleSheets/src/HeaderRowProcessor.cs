@@ -21,21 +21,21 @@ namespace GoogleSheets
 		/// </summary>
 		private bool pushesHeader;
 
-		private JsonObjectMap columnMap;
-		private JsonObjectMap nameCounts;
+		private ObjectMap columnMap;
+		private ObjectMap nameCounts;
 		private bool respectCase;
 
 		public override void Initialize(IRequestContext a)
 		{
-			headerEnabled = ErrorContext.Ys(a.HY("header"), false);
-			this.pushDummy = ErrorContext.Ys(a.HY("transform:pushdummy"), false);
-			columnMap = new JsonObjectMap();
-			nameCounts = new JsonObjectMap();
+			headerEnabled = Util.Ys(a.HY("header"), false);
+			this.pushDummy = Util.Ys(a.HY("transform:pushdummy"), false);
+			columnMap = new ObjectMap();
+			nameCounts = new ObjectMap();
 			hasIndexedColumns = false;
-			this.respectCase = ErrorContext.Ys(a.HY("transform:respectcase"), false);
+			this.respectCase = Util.Ys(a.HY("transform:respectcase"), false);
 		}
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			// The header is built only while the map is empty, so only the first row names the
 			// columns.
@@ -55,7 +55,7 @@ namespace GoogleSheets
                     {
                         // String cells are normalized before the empty check, so a cell that
                         // normalizes to "" is given a dummy name.
-                        column = ErrorContext.aV(ErrorContext.ai((string)column));
+                        column = Util.aV(Util.ai((string)column));
                     }
 
                     if (column == null || (column is string && ((string)column).Length == 0))
@@ -96,8 +96,7 @@ namespace GoogleSheets
 
 		protected internal virtual string GetColumnName(int a)
 		{
-			string b = null;
-			return b;
+			return null;
 		}
 
 		private void AddColumn(string a, int b)
@@ -146,20 +145,17 @@ namespace GoogleSheets
 
 		public override bool HasRows()
 		{
-			bool a = headerEnabled;
-			return a;
+			return headerEnabled;
 		}
 
 		public override bool HasFooter()
 		{
-			bool a = pushesHeader;
-			return a;
+			return pushesHeader;
 		}
 
 		public override bool HasHeader()
 		{
-			bool a = pushesHeader;
-			return a;
+			return pushesHeader;
 		}
 
 		public override void OnStart(IRequestContext a)

@@ -15,7 +15,7 @@ namespace GoogleSheets
         /// @exclude @hide @nodoc
         private bool trackFields = false;
         /// @exclude @hide @nodoc
-        private JsonObjectMap pendingFields = null;
+        private ObjectMap pendingFields = null;
         /// @exclude @hide @nodoc
         private JsonScopeStack scopes = new JsonScopeStack();
         /// @exclude @hide @nodoc
@@ -30,16 +30,16 @@ namespace GoogleSheets
         }
 
         /// @exclude @hide @nodoc
-        public override void Initialize(JsonObjectMap e)
+        public override void Initialize(ObjectMap e)
         {
             base.Initialize(e);
-            JsonEnumerator k;
+            KeyEnumerator k;
 
             if (L)
             {
                 // pendingFields holds every mapped key not yet seen; once all have been emitted,
                 // tracking is switched off.
-                pendingFields = new JsonObjectMap(akn.A());
+                pendingFields = new ObjectMap(akn.A());
                 for (k = akn.F(); k.HS(); )
                 {
                     pendingFields.p(k.HQ(), "");
@@ -195,7 +195,7 @@ namespace GoogleSheets
                                 this.scopes.PopScope();
                             }
                         }
-                        else if (ErrorContext.fY(e) ||
+                        else if (Util.fY(e) ||
                         (base.N.Q() != 0 &&
                         base.N.Q() != 1))
                         {
@@ -228,7 +228,7 @@ namespace GoogleSheets
         {
             int k;
             string l;
-            if (IsPending && ErrorContext.fY(e))
+            if (IsPending && Util.fY(e))
             {
                 if (EndsWithArray)
                 {

@@ -16,9 +16,9 @@ namespace GoogleSheets
         /// @exclude @hide @nodoc
         protected internal JsonScopeStack pathTracker = new JsonScopeStack();
         /// @exclude @hide @nodoc
-        protected internal DescriptionBuilder nameBuffer = new DescriptionBuilder();
+        protected internal TextBuilder nameBuffer = new TextBuilder();
         /// @exclude @hide @nodoc
-        protected internal DescriptionBuilder valueBuffer = new DescriptionBuilder();
+        protected internal TextBuilder valueBuffer = new TextBuilder();
         /// @exclude @hide @nodoc
         private int[] valueOffsets = new int[64];
         /// @exclude @hide @nodoc
@@ -39,7 +39,7 @@ namespace GoogleSheets
         }
 
         /// @exclude @hide @nodoc
-        public override void Initialize(JsonObjectMap e)
+        public override void Initialize(ObjectMap e)
         {
             // This stream builds its columns from the data, so an element map is refused.
             throw new ApiException("JsonStreamFlatten", "ElementMap is not available here.  Please use JsonStream, JsonStreamIndexed or JsonStreamAggregates");
@@ -192,7 +192,7 @@ namespace GoogleSheets
             int z;
             try
             {
-                l = ErrorContext.fY(e);
+                l = Util.fY(e);
                 if(!pathTracker.IsEmpty())
                 {
                     if (e.Equals("]"))
@@ -273,7 +273,7 @@ namespace GoogleSheets
         {
             string path = O.y(V);
             // The first value whose path equals M is kept in f.
-            if (!akx && !ErrorContext.fY(M) && M.Equals(path))
+            if (!akx && !Util.fY(M) && M.Equals(path))
             {
                 f = E;
             }

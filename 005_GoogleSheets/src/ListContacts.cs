@@ -16,8 +16,8 @@ namespace GoogleSheets
     {
       string feedUrl;
 
-      if(ErrorContext.s())
-        ErrorContext.OU(context,null);
+      if(Util.s())
+        Util.OU(context,null);
 
       // parse input
       agt=context;
@@ -25,7 +25,7 @@ namespace GoogleSheets
 
       // An empty domain uses the default contacts feed; any other value builds the feed URL for
       // that domain.
-      if(ErrorContext.fY(context.HY("domain")))
+      if(Util.fY(context.HY("domain")))
       {
         feedUrl=ContactsFeedClient.DefaultContactsFeedUrl;
       }
@@ -34,23 +34,23 @@ namespace GoogleSheets
         feedUrl=ContactsFeedClient.GetContactsFeedUrl(context.HY("domain"));
       }
 
-      JsonObjectMap queryParams=new JsonObjectMap();
+      ObjectMap queryParams=new ObjectMap();
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
       // BoolParser.W and are sent as text.
-      if(!ErrorContext.fY(maxResults))
+      if(!Util.fY(maxResults))
       {
         queryParams.p("max-results",(""+BoolParser.W(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
-      if(!ErrorContext.fY(startIndex))
+      if(!Util.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.W(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
-      if(!ErrorContext.fY(startModifiedDate))
+      if(!Util.fY(startModifiedDate))
       {
         string formattedDate;
         // A date that FormatDate cannot handle is reported with the input text rather than the
@@ -61,14 +61,14 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ErrorFactory2.j("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
+          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
         }
         // The start date is sent as updated-min and the end date below as updated-max.
         queryParams.p("updated-min",formattedDate);
       }
 
       string endModifiedDate=context.HY("endmodifieddate");
-      if(!ErrorContext.fY(endModifiedDate))
+      if(!Util.fY(endModifiedDate))
       {
         string formattedDate;
         try
@@ -77,26 +77,26 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ErrorFactory2.j("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
+          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
         }
         queryParams.p("updated-max",formattedDate);
       }
 
       string group=context.HY("group");
-      if(!ErrorContext.fY(group))
+      if(!Util.fY(group))
       {
         // The group value is sent unchanged; the operation description asks for a group id here.
         queryParams.p("group",group);
       }
 
       string showDeleted=context.HY("showdeleted");
-      if(!ErrorContext.fY(showDeleted))
+      if(!Util.fY(showDeleted))
       {
         queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
       }
 
       string query=context.HY("query");
-      if(!ErrorContext.fY(query))
+      if(!Util.fY(query))
       {
         // The search text is sent unchanged as q, a full-text query on contact fields.
         queryParams.p("q",query);
@@ -109,8 +109,8 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,this.authToken,feedUrl,"3.0");
 
       // An empty response is raised as an error instead of parsing an empty feed.
-      if(ErrorContext.fY(response))
-        throw ErrorFactory2.j("ContactListException","No results were returned.");
+      if(Util.fY(response))
+        throw ApiErrorFactory.j("ContactListException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);
@@ -123,7 +123,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Lists Google contacts.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

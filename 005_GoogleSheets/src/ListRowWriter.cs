@@ -10,18 +10,18 @@ namespace GoogleSheets
         protected internal bool hasHeader;
         protected internal bool isColumnOrientation;
         public string primaryKey;
-        protected internal JsonObjectMap values;
+        protected internal ObjectMap values;
         protected internal bool respectCase;
 
 
         public override void Initialize(IRequestContext olEContext) {
-            hasHeader = ErrorContext.Ys(olEContext.HY("header"), false);
-            isColumnOrientation = ErrorContext.YP(olEContext.HY("Orientation"), "columns");
-            primaryKey = ErrorContext.YI(olEContext.HY("PrimaryKey"), "id");
-            respectCase = ErrorContext.Ys(olEContext.HY("transform:respectcase"), false);
-            values = new JsonObjectMap();
+            hasHeader = Util.Ys(olEContext.HY("header"), false);
+            isColumnOrientation = Util.YP(olEContext.HY("Orientation"), "columns");
+            primaryKey = Util.YI(olEContext.HY("PrimaryKey"), "id");
+            respectCase = Util.Ys(olEContext.HY("transform:respectcase"), false);
+            values = new ObjectMap();
         }
-        public override void ProcessRow(JsonWriter ojDXRow) {
+        public override void ProcessRow(Item ojDXRow) {
             int counter;
             // The names are set only once; later, longer rows add names for the extra positions.
             if (values.A() == 0) {
@@ -38,7 +38,7 @@ namespace GoogleSheets
             }
             ojDXRow.HZ(values);
         }
-        protected internal virtual void WriteColumnNames(JsonWriter row, Int32 index) {
+        protected internal virtual void WriteColumnNames(Item row, Int32 index) {
             for (int counter = 2; counter < row.HY().Count; counter++) {
                 values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
             }

@@ -7,7 +7,7 @@ namespace GoogleSheets {
 
     public void Execute(IRequestContext xml) {
 
-      if (ErrorContext.s()) ErrorContext.OU(xml, null);
+      if (Util.s()) Util.OU(xml, null);
       agt = xml;
       string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
       string feedName = GoogleSheetsBase.FeedsBaseUrl + "spreadsheets/private/full";
@@ -58,7 +58,7 @@ namespace GoogleSheets {
 
     public string Describe()
     {
-      DescriptionBuilder xmlOutput = new DescriptionBuilder();
+      TextBuilder xmlOutput = new TextBuilder();
       xmlOutput.bH("<mirorel:info desc='List the spreadsheets in a Google Spreadsheets account.'>");
       xmlOutput.bH(GoogleServiceBase.NamespaceDeclarationXml);
       xmlOutput.bH(GoogleServiceBase.AuthTokenInputXml);

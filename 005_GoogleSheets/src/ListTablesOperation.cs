@@ -13,41 +13,41 @@ namespace GoogleSheets {
 
 		public override void SendRequest() {
 			// use property if available
-			if (!ErrorContext.fY(u.GetConnectionProperty("SpreadsheetId")))
+			if (!Util.fY(u.GetConnectionProperty("SpreadsheetId")))
 			{
-				spreadsheetIds = ErrorContext.aH(ErrorContext.KY(u.GetConnectionProperty("SpreadsheetId"), ","));
+				spreadsheetIds = Util.aH(Util.KY(u.GetConnectionProperty("SpreadsheetId"), ","));
 			}
 			else
 			{
 				spreadsheetSetting = u.GetConnectionProperty("Spreadsheet");
-				if (!ErrorContext.fY(spreadsheetSetting))
+				if (!Util.fY(spreadsheetSetting))
 				{
-					AddSpreadsheets(ErrorContext.KY(spreadsheetSetting, ","));
+					AddSpreadsheets(Util.KY(spreadsheetSetting, ","));
 				}
 			}
 			if (spreadsheetIds.GetCount() <= 0)
 			{
 				string folderIdSetting = u.GetConnectionProperty("FolderId");
 				string folderNameSetting = u.GetConnectionProperty("FolderName");
-				if (!ErrorContext.fY(folderIdSetting))
+				if (!Util.fY(folderIdSetting))
 				{
-					folderIds = ErrorContext.aH(ErrorContext.KY(folderIdSetting, ","));
+					folderIds = Util.aH(Util.KY(folderIdSetting, ","));
 					filterByFolder = true;
 				}
-				if (!ErrorContext.fY(folderNameSetting))
+				if (!Util.fY(folderNameSetting))
 				{
-					folderNames = ErrorContext.aH(ErrorContext.KY(folderNameSetting, ","));
+					folderNames = Util.aH(Util.KY(folderNameSetting, ","));
 					filterByFolder = true;
 				}
 			}
 			// UseSimpleNames defaults to false when the property is unset or unparsable.
-			bool useSimpleNames = ErrorContext.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
+			bool useSimpleNames = Util.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
 			dbf.HJ("NextPageToken");
 			dbf.YT("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = ErrorContext.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
+			string query = Util.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)
@@ -61,9 +61,9 @@ namespace GoogleSheets {
 			dbf.YT("query", query);
 			// With an APIKey, only explicit ids work, because the listing and name lookups go
 			// through Drive searches that this mode cannot use.
-			if (!ErrorContext.fY(dbf.Hr("APIKey")))
+			if (!Util.fY(dbf.Hr("APIKey")))
 			{
-				if (ErrorContext.fY(spreadsheetSetting))
+				if (Util.fY(spreadsheetSetting))
 				{
 					throw ErrorMessages.CreateException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
 				}
@@ -75,20 +75,20 @@ namespace GoogleSheets {
 				}
 			}
 			ObjectList sources = ListSpreadsheets();
-			StringList2<SheetInfo> sheets = new StringList2<SheetInfo>();
+			GrowableList<SheetInfo> sheets = new GrowableList<SheetInfo>();
 			if (sources != null)
 			{
 				foreach (object source in sources)
 				{
 					string spreadsheetId;
-					if (source is JsonWriter)
+					if (source is Item)
 					{
-						spreadsheetId = ((JsonWriter)source).Hr("id");
+						spreadsheetId = ((Item)source).Hr("id");
 					}
-					else spreadsheetId = ErrorContext.PJ(source);
+					else spreadsheetId = Util.PJ(source);
 					// The key is appended to the URL only when an APIKey is set; otherwise the
 					// request relies on the OAuth token carried by dbf.
-					string url = (ErrorContext.fY(dbf.Hr("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
+					string url = (Util.fY(dbf.Hr("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
 						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + dbf.Hr("APIKey");
 					// Each sheet's properties become one row, and the spreadsheet-level locale, id
 					// and title are copied onto every row under the double-underscore names read
@@ -112,20 +112,20 @@ namespace GoogleSheets {
 						// failure aborts the listing with the spreadsheet id appended.
 						if (exception is NotFoundError)
 						{
-							retryWaitTime = ErrorContext.YD(u.GetConnectionProperty("RetryWaitTime"), 2000);
-							remainingRetries = ErrorContext.YD(u.GetConnectionProperty("MaximumRequestRetries"), 4);
+							retryWaitTime = Util.YD(u.GetConnectionProperty("RetryWaitTime"), 2000);
+							remainingRetries = Util.YD(u.GetConnectionProperty("MaximumRequestRetries"), 4);
 							sheetRows = RequestWithRetry(dbf, P);
 						}
 						else
 						{
-							throw new ApiException("500", ErrorContext.ar(exception) + " SpreadsheetId:" + spreadsheetId);
+							throw new ApiException("500", Util.ar(exception) + " SpreadsheetId:" + spreadsheetId);
 						}
 					}
 					// sheetRows is a field, so when a request fails and is retried the rows read
 					// here are always the latest successful result for this spreadsheet.
 					if (sheetRows != null)
 					{
-					    foreach (JsonWriter row in sheetRows)
+					    foreach (Item row in sheetRows)
 					    {
 					        SheetInfo sheet = new SheetInfo();
 					        sheet.SpreadsheetId = row.Hr("__spreadsheetid");
@@ -147,7 +147,7 @@ namespace GoogleSheets {
 		/// Each call waits, then tries once; the wait doubles after every NotFoundError. With the
 		/// defaults 2000 and 4, the waits are 2000, 4000, 8000 and 16000 ms before giving up.
 		/// </summary>
-		public JsonWriter[] RequestWithRetry(JsonWriter request, IRequestContext context)
+		public Item[] RequestWithRetry(Item request, IRequestContext context)
 		{
 			System.Threading.Thread.Sleep(retryWaitTime);
 			remainingRetries -= 1;
@@ -166,15 +166,15 @@ namespace GoogleSheets {
 					}
 					// When nothing narrows the listing, the final error suggests limiting it by
 					// spreadsheet or folder instead of repeating the raw message.
-					if (ErrorContext.fY(u.GetConnectionProperty("folderid")) && ErrorContext.fY(u.GetConnectionProperty("foldername")) && ErrorContext.fY(u.GetConnectionProperty("spreadsheet")))
+					if (Util.fY(u.GetConnectionProperty("folderid")) && Util.fY(u.GetConnectionProperty("foldername")) && Util.fY(u.GetConnectionProperty("spreadsheet")))
 					{
 						{
 							throw new ApiException("500", "Use Spreadsheet/Folder connection property to avoid 429 and list subset of sheets");
 						}
 					}
-					throw new ApiException("500", ErrorContext.ar(ex));
+					throw new ApiException("500", Util.ar(ex));
 				}
-				throw new ApiException("500", ErrorContext.ar(ex));
+				throw new ApiException("500", Util.ar(ex));
 			}
 		}
 
@@ -182,7 +182,7 @@ namespace GoogleSheets {
 		{
 			// Explicit spreadsheet ids or names skip the Drive listing entirely; names are turned
 			// into ids first and appended after the given ids.
-			if (!ErrorContext.fY(spreadsheetSetting) || !ErrorContext.fY(u.GetConnectionProperty("SpreadsheetId")))
+			if (!Util.fY(spreadsheetSetting) || !Util.fY(u.GetConnectionProperty("SpreadsheetId")))
 			{
 				if (!idsOnly)
 				{
@@ -243,8 +243,7 @@ namespace GoogleSheets {
 				throw ex;
 			}
 
-			ObjectList result = foundSpreadsheets;
-			return result;
+			return foundSpreadsheets;
 		}
 
 		private ExpressionList<string> ResolveFolderIds(ExpressionList<string> names)
@@ -253,12 +252,12 @@ namespace GoogleSheets {
 			// requests do not inherit the name filter.
 			dbf.YT("query", BuildNameQuery(names, dbf));
 			dbf.YT("skipChildren", "true");
-			JsonWriter[] folders = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] folders = P.xN(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (folders.Length > 0)
 			{
-				foreach (JsonWriter folder in folders)
+				foreach (Item folder in folders)
 				{
 					// Ids already given directly are skipped, so a folder named and given by id is
 					// queried only once.
@@ -266,26 +265,24 @@ namespace GoogleSheets {
 						ids.Add(folder.Hr("id"));
 				}
 			}
-			ExpressionList<string> result = ids;
-			return result;
+			return ids;
 		}
 
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
 		{
 			dbf.YT("query", BuildNameQuery(names, dbf));
-			JsonWriter[] files = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] files = P.xN(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (files.Length > 0)
 			{
-				foreach (JsonWriter file in files)
+				foreach (Item file in files)
 				{
 					if (!spreadsheetIds.Contains(file.Hr("id")))
 						ids.Add(file.Hr("id"));
 				}
 			}
-			ExpressionList<string> result = ids;
-			return result;
+			return ids;
 		}
 
 		/// <summary>
@@ -293,10 +290,10 @@ namespace GoogleSheets {
 		/// an existing query q the result is "q AND (name='x' OR name='y')". An empty existing
 		/// query leaves a closing parenthesis with no opening one.
 		/// </summary>
-		public static string BuildNameQuery(ExpressionList<string> names, JsonWriter request)
+		public static string BuildNameQuery(ExpressionList<string> names, Item request)
 		{
 			string query = request.Hr("query");
-			if (!ErrorContext.fY(query))
+			if (!Util.fY(query))
 			{
 				query += " AND (";
 			}
@@ -316,8 +313,7 @@ namespace GoogleSheets {
 					query += "name='" + name + "')";
 				}
 			}
-			string result = query;
-			return result;
+			return query;
 		}
 
 		private void AddSpreadsheets(string[] values)
@@ -344,12 +340,12 @@ namespace GoogleSheets {
 		/// per-sheet tables. A definition that matches no sheet is still emitted, under its name
 		/// only.
 		/// </summary>
-		protected internal void EmitTables(bool useSimpleNames, StringList2<SheetInfo> sheets, KeyIndexMap<string, TableDefinition> definedTables)
+		protected internal void EmitTables(bool useSimpleNames, GrowableList<SheetInfo> sheets, KeyIndexMap<string, TableDefinition> definedTables)
 		{
 			KeyIndexMap<string, SheetInfo> definedSheets = new KeyIndexMap<string, SheetInfo>();
 			if (definedTables.B() > 0)
 			{
-				JsonEnumerator keys = definedTables.n();
+				KeyEnumerator keys = definedTables.n();
                 while (keys.HS())
                 {
                     bool found = false;
@@ -359,7 +355,7 @@ namespace GoogleSheets {
                     {
                         // A definition matches either "SpreadsheetTitle_SheetTitle" or
                         // "SpreadsheetId_SheetTitle"; only the first matching sheet is used.
-                        if (ErrorContext.YP(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || ErrorContext.YP(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
+                        if (Util.YP(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || Util.YP(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
                         {
                             found = true;
                             sheet.TableName = tableName;
@@ -369,7 +365,7 @@ namespace GoogleSheets {
                             // Only definitions with a range hide the sheet's default table; a
                             // definition without a range leaves the full-sheet table emitted as
                             // well.
-                            if (!ErrorContext.fY(definition.RangeName))
+                            if (!Util.fY(definition.RangeName))
                             {
                                 definedSheets.R((sheet.SpreadsheetTitle + "_" + sheet.SheetTitle).ToLower(), sheet);
                             }
@@ -402,7 +398,7 @@ namespace GoogleSheets {
 			P.ar("other:SheetId", sheet.SheetId);
 			P.ar("other:Culture", sheet.Culture);
 			P.ar("other:Range", sheet.Range);
-			P.ar("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
+			P.ar("other:IsUserDefine", Util.fx(sheet.IsUserDefined));
 			P.le();
 		}
 
@@ -428,16 +424,16 @@ namespace GoogleSheets {
 		{
 			KeyIndexMap<string, TableDefinition> tables = new KeyIndexMap<string, TableDefinition>();
 			string setting = u.GetConnectionProperty("DefineTables");
-			if (!ErrorContext.fY(setting))
+			if (!Util.fY(setting))
 			{
-				string[] entries = ErrorContext.L(setting, true, ",", true);
+				string[] entries = Util.L(setting, true, ",", true);
 				if (entries.Length > 0)
 				{
 					foreach (string entry in entries)
 					{
-						string[] parts = ErrorContext.L(entry, false, "=", true);
+						string[] parts = Util.L(entry, false, "=", true);
 						TableDefinition definition = null;
-						if (parts.Length == 2 && !ErrorContext.fY(parts[0]) && !ErrorContext.fY(parts[1]))
+						if (parts.Length == 2 && !Util.fY(parts[0]) && !Util.fY(parts[1]))
 						{
                             if (parts[1].Contains("!") || parts[1].Contains("#"))
                             {
@@ -467,19 +463,18 @@ namespace GoogleSheets {
 					}
 				}
 			}
-			KeyIndexMap<string, TableDefinition> definedTables = tables;
-			return definedTables;
+			return tables;
 		}
 
 		/// <summary>
 		/// Names are compared case-insensitively. A second "Sales" becomes "Sales1" and a third
 		/// "Sales2"; each emitted name is also recorded with count 0.
 		/// </summary>
-		private string GetUniqueTableName(string name, JsonObjectMap counts, bool simplify)
+		private string GetUniqueTableName(string name, ObjectMap counts, bool simplify)
 		{
 			if (simplify)
 			{
-				name = ErrorContext.fH(name);
+				name = Util.fH(name);
 			}
 			string key = name.ToLower();
 			if (counts.ContainsKey(key))
@@ -489,8 +484,7 @@ namespace GoogleSheets {
 				counts.p(key, count);
 			}
             counts.p(name.ToLower(), 0);
-			string uniqueName = name;
-			return uniqueName;
+			return name;
 		}
 
 		private ObjectList ToObjectList(ExpressionList<string> values)
@@ -514,31 +508,29 @@ namespace GoogleSheets {
 				}
 			}
 
-			ObjectList result = list;
-			return result;
+			return list;
 		}
 
 		public string GetTag()
 		{
-			string tag = null;
-			return tag;
+			return null;
 		}
 
 		/// <summary>
 		/// Rows that are not spreadsheets, such as folders, still update the page token but are not
 		/// collected.
 		/// </summary>
-		public override void ProcessRow(JsonWriter row)
+		public override void ProcessRow(Item row)
 		{
 			nextPageToken = row.Hr("NextPageToken");
-			if (ErrorContext.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
+			if (Util.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
 			{
 				foundSpreadsheets.Add(row);
 			}
 		}
 
 		private ObjectList foundSpreadsheets = new ObjectList();
-		private JsonObjectMap tableNameCounts = new JsonObjectMap();
+		private ObjectMap tableNameCounts = new ObjectMap();
 		private ExpressionList<string> folderIds = new ExpressionList<string>();
 		private ExpressionList<string> folderNames = new ExpressionList<string>();
 		private ExpressionList<string> spreadsheetNames = new ExpressionList<string>();
@@ -547,7 +539,7 @@ namespace GoogleSheets {
 		private bool idsOnly = true;
 		private int retryWaitTime = 2000;
 		private int remainingRetries = 4;
-		private JsonWriter[] sheetRows = null;
+		private Item[] sheetRows = null;
 
 		public sealed class SheetInfo
 		{

@@ -39,7 +39,7 @@ namespace GoogleSheets
         /// Maps lower-cased sys_tablesviews column names to their position. It is filled in
         /// Sys_TablesViews and read by GetTablesViews.
         /// </summary>
-        private static JsonObjectMap tablesViewsColumnIndex;
+        private static ObjectMap tablesViewsColumnIndex;
 
         /// <summary>
         /// Custom column specs are parsed from configuration once per process. Later configuration
@@ -109,8 +109,7 @@ namespace GoogleSheets
         /// <returns>An <see cref="IDataConnection"/> instance.</returns>
         public IDataConnection GetConnection()
         {
-            IDataConnection result = connection;
-            return result;
+            return connection;
         }
         #endregion
 
@@ -133,81 +132,81 @@ namespace GoogleSheets
         /// <returns>An instance of Column[] describing the columns of the queried metadata object.</returns>
         public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
         {
-            TableInfo2 result;
+            ColumnSet result;
 
-            if (ErrorContext.EqualsIC("sys_catalogs", table))
+            if (Util.EqualsIC("sys_catalogs", table))
             {
                 result = Sys_Catalogs();
             }
-            else if (ErrorContext.EqualsIC("sys_schemas", table))
+            else if (Util.EqualsIC("sys_schemas", table))
             {
                 result = Sys_Schemas();
             }
-            else if (ErrorContext.EqualsIC("sys_tables", table))
+            else if (Util.EqualsIC("sys_tables", table))
             {
                 result = Sys_Tables();
             }
-            else if (ErrorContext.EqualsIC("sys_views", table))
+            else if (Util.EqualsIC("sys_views", table))
             {
                 result = Sys_Views();
             }
-            else if (ErrorContext.EqualsIC("sys_tablesviews", table))
+            else if (Util.EqualsIC("sys_tablesviews", table))
             {
                 result = Sys_TablesViews();
             }
-            else if (ErrorContext.EqualsIC("sys_tablecolumns", table))
+            else if (Util.EqualsIC("sys_tablecolumns", table))
             {
                 result = Sys_TableColumns();
             }
-            else if (ErrorContext.EqualsIC("sys_viewcolumns", table))
+            else if (Util.EqualsIC("sys_viewcolumns", table))
             {
                 result = Sys_ViewColumns();
             }
-            else if (ErrorContext.EqualsIC("sys_procedures", table))
+            else if (Util.EqualsIC("sys_procedures", table))
             {
                 result = Sys_Procedures();
             }
-            else if (ErrorContext.EqualsIC("sys_procedureparameters", table))
+            else if (Util.EqualsIC("sys_procedureparameters", table))
             {
                 result = Sys_ProcedureParameters();
             }
-            else if (ErrorContext.EqualsIC("sys_keycolumns", table))
+            else if (Util.EqualsIC("sys_keycolumns", table))
             {
                 result = Sys_KeyColumns();
             }
-            else if (ErrorContext.EqualsIC("sys_foreignkeys", table))
+            else if (Util.EqualsIC("sys_foreignkeys", table))
             {
                 result = Sys_ForeignKeys();
             }
-            else if (ErrorContext.EqualsIC("sys_connection_props", table) || ErrorContext.EqualsIC("sys_connection_properties", table))
+            else if (Util.EqualsIC("sys_connection_props", table) || Util.EqualsIC("sys_connection_properties", table))
             {
                 result = Sys_Connection_Properties();
             }
-            else if (ErrorContext.EqualsIC("sys_sqlinfo", table))
+            else if (Util.EqualsIC("sys_sqlinfo", table))
             {
                 result = Sys_SQLInfo();
             }
-            else if (ErrorContext.EqualsIC("sys_querystats", table))
+            else if (Util.EqualsIC("sys_querystats", table))
             {
                 result = Sys_QueryStats();
             }
-            else if (ErrorContext.EqualsIC("sys_syncstatus", table))
+            else if (Util.EqualsIC("sys_syncstatus", table))
             {
                 result = Sys_SyncStatus();
             }
-            else if (ErrorContext.EqualsIC("sys_identity", table))
+            else if (Util.EqualsIC("sys_identity", table))
             {
                 result = Sys_Identity();
             }
-            else if (ErrorContext.EqualsIC("sys_indexes", table))
+            else if (Util.EqualsIC("sys_indexes", table))
             {
                 result = Sys_Indexes();
             }
-            else if (ErrorContext.EqualsIC("sys_options", table))
+            else if (Util.EqualsIC("sys_options", table))
             {
                 result = Sys_Options();
             }
-            else if (ErrorContext.EqualsIC("sys_information", table))
+            else if (Util.EqualsIC("sys_information", table))
             {
                 result = Sys_Information();
             }
@@ -233,23 +232,23 @@ namespace GoogleSheets
             // Metadata tables are read-only, so any statement without a SELECT part is rejected
             // with status 400.
             if (query.GetSelect() == null)
-                throw ErrorFactory5.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
             SqlQueryStatement select = query.GetSelect();
             SqlTable sqlTable = select.GetTable();
-            KeyIndexMap<string, TableInfo2> mapping = new KeyIndexMap<string, TableInfo2>();
+            KeyIndexMap<string, ColumnSet> mapping = new KeyIndexMap<string, ColumnSet>();
             // Column rewriting only runs when the FROM clause names a table. A query without one
             // skips the mapping and the visitors and goes straight to execution.
-            if (sqlTable != null && !ErrorContext.IsEmpty(sqlTable.GetName()))
+            if (sqlTable != null && !Util.IsEmpty(sqlTable.GetName()))
             {
                 // GetColumns also builds and caches the static column lists that the listings
                 // below depend on. For example, tablesViewsColumnIndex only exists after
                 // Sys_TablesViews has run.
                 ColumnInfo[] columns = GetColumns(sqlTable.GetCatalog(), sqlTable.GetSchema(), sqlTable.GetName());
-                if (!ErrorContext.IsEmpty(select.GetTableName()))
+                if (!Util.IsEmpty(select.GetTableName()))
                 {
                     // The mapping is keyed by the lower-cased table name as written in the query,
                     // so the visitors must look it up in lower case.
-                    mapping.Put(select.GetTableName().ToLower(), new TableInfo2(columns));
+                    mapping.Put(select.GetTableName().ToLower(), new ColumnSet(columns));
                 }
 
                 ResultMapBuilder columnsVisitor = new ResultMapBuilder(connection);
@@ -263,7 +262,7 @@ namespace GoogleSheets
             // the statement so only column metadata reaches the caller.
             if (ExecutionModes.IsSchemaOnly(maxRows))
             {
-                rs = new MetadataResultSet(new ExpressionList<JsonWriter>(), select, (IConnectionHost)connection, (ResultTypeFilter)null);
+                rs = new MetadataResultSet(new ExpressionList<Item>(), select, (IConnectionHost)connection, (ResultTypeFilter)null);
             }
             else
             {
@@ -274,7 +273,7 @@ namespace GoogleSheets
 
                 // IsPseudoColumn is read from the WHERE clause. When it is true, the column
                 // listings return only pseudo columns.
-                isPseudoColumn = ErrorContext.ToBoolean(GetColumnValue(select, "IsPseudoColumn", parameters), false);
+                isPseudoColumn = Util.ToBoolean(GetColumnValue(select, "IsPseudoColumn", parameters), false);
 
                 String catalogCtx = GetColumnValue(select, "CatalogName", parameters);
                 // Qualifier-stripped values go into fields, not locals, because the Get* helpers
@@ -285,7 +284,7 @@ namespace GoogleSheets
                 column = GetColumnValueRemoveObjectQualifier(select, "ColumnName", parameters, true);
 
                 // ckWord is shared by every unwrap call in this method.
-                DescriptionBuilder ckWord = new DescriptionBuilder();
+                TextBuilder ckWord = new TextBuilder();
                 // The same rule applies to schema, table and column. If OneLevelUnwrap returns
                 // true, the context passed to the connection is null and the raw value is applied
                 // later with ApplyFilter(5, ...). If it returns false, the unwrapped text left in
@@ -297,7 +296,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    schemaCtx = ErrorContext.OneLevelUnwrap(schema, ckWord) ? null : ckWord.ToString();
+                    schemaCtx = Util.OneLevelUnwrap(schema, ckWord) ? null : ckWord.ToString();
                 }
                 if (table == null)
                 {
@@ -305,7 +304,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    tableCtx = ErrorContext.OneLevelUnwrap(table, ckWord) ? null : ckWord.ToString();
+                    tableCtx = Util.OneLevelUnwrap(table, ckWord) ? null : ckWord.ToString();
                 }
                 if (column == null)
                 {
@@ -313,59 +312,59 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    columnCtx = ErrorContext.OneLevelUnwrap(column, ckWord) ? null : ckWord.ToString();
+                    columnCtx = Util.OneLevelUnwrap(column, ckWord) ? null : ckWord.ToString();
                 }
 
                 Object whereClauseEvaluation = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
-                ExpressionList<JsonWriter> values = null;
+                ExpressionList<Item> values = null;
                 // A WHERE clause that evaluates to a constant false, or to null, skips every
                 // listing, so the result set is empty but still carries the columns. A query with
                 // no WHERE clause, or with criteria that cannot be folded to a constant false,
                 // lists normally.
                 if (select.GetCriteria() == null || (whereClauseEvaluation != null && !whereClauseEvaluation.Equals(false)))
                 {
-                    if (ErrorContext.EqualsIC("sys_catalogs", select.GetTableName()))
+                    if (Util.EqualsIC("sys_catalogs", select.GetTableName()))
                     {
                         values = GetCatalogs(customCatalogColumns);
                     }
-                    else if (ErrorContext.EqualsIC("sys_schemas", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_schemas", select.GetTableName()))
                     {
                         values = GetSchemas(catalogCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_tables", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_tables", select.GetTableName()))
                     {
                         // TableType can match several values, for example from an IN list, so all
                         // of them are collected. null means no type filter.
                         String[] getTypes = GetWhereValues(select, "TableType", parameters);
                         values = GetTables(catalogCtx, schemaCtx, tableCtx, getTypes, customTableColumns);
                     }
-                    else if (ErrorContext.EqualsIC("sys_views", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_views", select.GetTableName()))
                     {
                         values = GetViews(catalogCtx, schemaCtx, tableCtx, customViewColumns);
                     }
-                    else if (ErrorContext.EqualsIC("sys_tablesviews", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_tablesviews", select.GetTableName()))
                     {
                         values = GetTablesViews(catalogCtx, schemaCtx, tableCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_tablecolumns", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_tablecolumns", select.GetTableName()))
                     {
                         String vIsKey = GetColumnValue(select, "IsKey", parameters);
-                        bool isKey = ErrorContext.ToBoolean(vIsKey, false);
+                        bool isKey = Util.ToBoolean(vIsKey, false);
                         // isKey selects mode 3, which reads GetColumnSet and keeps only key
                         // columns. Otherwise mode 1 reads GetColumns with pseudo columns enabled.
                         values = GetColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, isKey ? 3 : 1, isPseudoColumn, customTableColumnColumns);
                     }
-                    else if (ErrorContext.EqualsIC("sys_viewcolumns", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_viewcolumns", select.GetTableName()))
                     {
                         String vIsKey = GetColumnValue(select, "IsKey", parameters);
-                        bool isKey = ErrorContext.ToBoolean(vIsKey, false);
+                        bool isKey = Util.ToBoolean(vIsKey, false);
                         values = GetColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, isKey ? 3 : 1, isPseudoColumn, customViewColumnColumns);
                     }
-                    else if (ErrorContext.EqualsIC("sys_indexes", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_indexes", select.GetTableName()))
                     {
                         values = GetIndexes(catalogCtx, schemaCtx, tableCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_procedures", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_procedures", select.GetTableName()))
                     {
                         // Procedure listings re-read catalog and schema without qualifier removal,
                         // which overrides the values computed above for this branch only.
@@ -377,23 +376,23 @@ namespace GoogleSheets
                         // procedure keeps the raw name for the ApplyFilter step in GetProcedures
                         // and GetParameters. procedureCtx becomes the unwrapped name, or null when
                         // unwrapping succeeds.
-                        procedureCtx = ErrorContext.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
+                        procedureCtx = Util.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
                         values = GetProcedures(catalogCtx, schemaCtx, procedureCtx, typeCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_procedureparameters", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_procedureparameters", select.GetTableName()))
                     {
                         catalogCtx = GetColumnValue(select, "CatalogName", parameters);
                         schemaCtx = GetColumnValue(select, "SchemaName", parameters);
                         String procedureCtx = GetColumnValue(select, "ProcedureName", parameters);
                         String columnCtx2 = GetColumnValue(select, "ColumnName", parameters);
                         procedure = procedureCtx;
-                        procedureCtx = ErrorContext.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
+                        procedureCtx = Util.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
                         values = GetParameters(catalogCtx, schemaCtx, procedureCtx, columnCtx2);
                     }
-                    else if (ErrorContext.EqualsIC("sys_keycolumns", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_keycolumns", select.GetTableName()))
                     {
                         String isForeignKeyCtx = GetColumnValue(select, "IsForeignKey", parameters);
-                        bool isForeignKey = ErrorContext.ToBoolean(isForeignKeyCtx, false);
+                        bool isForeignKey = Util.ToBoolean(isForeignKeyCtx, false);
                         // The import type decides what GetKeyColumns returns: 2 gives primary keys
                         // followed by foreign keys, 3 gives primary keys only, and 4 gives foreign
                         // keys only. IsForeignKey wins when both it and IsKey are true.
@@ -403,31 +402,31 @@ namespace GoogleSheets
                         else
                         {
                             String isKeyCtx = GetColumnValue(select, "IsKey", parameters);
-                            bool isKey = ErrorContext.ToBoolean(isKeyCtx, false);
+                            bool isKey = Util.ToBoolean(isKeyCtx, false);
                             if (isKey)
                                 importType = 3;
                         }
                         values = GetKeyColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, importType, isPseudoColumn, null);
                     }
-                    else if (ErrorContext.EqualsIC("sys_foreignkeys", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_foreignkeys", select.GetTableName()))
                     {
                         // 5 lists imported foreign keys. 6, chosen only by ForeignKeyType =
                         // 'FOREIGNKEY_TYPE_EXPORT' (case-insensitive), lists exported ones.
                         int importType = 5;
                         String fktypeCtx = GetColumnValue(select, "ForeignKeyType", parameters);
-                        if (ErrorContext.EqualsIC("FOREIGNKEY_TYPE_EXPORT", fktypeCtx))
+                        if (Util.EqualsIC("FOREIGNKEY_TYPE_EXPORT", fktypeCtx))
                             importType = 6;
                         values = GetForeignKeys(catalogCtx, schemaCtx, tableCtx, columnCtx, importType, isPseudoColumn, null);
                     }
-                    else if (ErrorContext.EqualsIC("sys_connection_props", select.GetTableName()) || ErrorContext.EqualsIC("sys_connection_properties", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_connection_props", select.GetTableName()) || Util.EqualsIC("sys_connection_properties", select.GetTableName()))
                     {
                         PropertyMetadataSet properties = ProviderSettings.GetPropertyMetadata();
                         ExpressionList<string> names = connection.ListConnectionPropertyNames();
 
                         for (int r = 0; r < properties.Count(); r++)
                         {
-                            JsonWriter row = properties.GetRow(r);
-                            String name = ErrorContext.ToSafeString(row.GetEntry("PropertyName"));
+                            Item row = properties.GetRow(r);
+                            String name = Util.ToSafeString(row.GetEntry("PropertyName"));
                             // These three properties still appear as rows from the metadata set,
                             // but they never get a Value entry.
                             if (StringHelper.EqualsIgnoreCase(name, "RTK") || StringHelper.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper.EqualsIgnoreCase(name, "OAuthClientSecret")) continue;
@@ -473,30 +472,30 @@ namespace GoogleSheets
 
                         values = properties.GetRows();
                     }
-                    else if (ErrorContext.EqualsIC("sys_sqlinfo", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_sqlinfo", select.GetTableName()))
                     {
                         values = GetSQLInfo(select.GetCriteria(), connection);
                     }
-                    else if (ErrorContext.EqualsIC("sys_querystats", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_querystats", select.GetTableName()))
                     {
                         String idCtx = GetColumnValue(select, "Id", parameters);
                         String connectIdCtx = GetColumnValue(select, "ConnectionId", parameters);
                         values = GetStatistics(connectIdCtx, idCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_syncstatus", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_syncstatus", select.GetTableName()))
                     {
                         String queryCtx = GetColumnValue(select, "Query", parameters);
                         values = GetSyncs(queryCtx);
                     }
-                    else if (ErrorContext.EqualsIC("sys_identity", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_identity", select.GetTableName()))
                     {
                         values = GetIdentities();
                     }
-                    else if (ErrorContext.EqualsIC("sys_options", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_options", select.GetTableName()))
                     {
                         values = GetOptions(select.GetCriteria());
                     }
-                    else if (ErrorContext.EqualsIC("sys_information", select.GetTableName()))
+                    else if (Util.EqualsIC("sys_information", select.GetTableName()))
                     {
                         values = GetInformation();
                     }
@@ -504,7 +503,7 @@ namespace GoogleSheets
 
                 // A table name that matches no branch leaves values null, and it is replaced by an
                 // empty list so the result set always has a row list.
-                rs = new MetadataResultSet(values == null ? new ExpressionList<JsonWriter>() : values, select, (IConnectionHost)connection, (ResultTypeFilter)null);
+                rs = new MetadataResultSet(values == null ? new ExpressionList<Item>() : values, select, (IConnectionHost)connection, (ResultTypeFilter)null);
             }
 
             return rs;
@@ -514,7 +513,7 @@ namespace GoogleSheets
         /// Returns one row for each existing catalog.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetCatalogs(ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetCatalogs(ExpressionList<ExtraColumnSpec> customCols)
         {
             CatalogInfo[] catalogs = null;
             try
@@ -523,17 +522,17 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("GetSchemas", ErrorContext.GetMessage(e), e);
+                throw new ApiException("GetSchemas", Util.GetMessage(e), e);
             }
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (catalogs != null)
             {
                 for (int index = 0; index < catalogs.Length; index++)
                 {
                     CatalogInfo catalog = catalogs[index];
-                    JsonWriter row = ApiRequestFactory.CreateRow();
+                    Item row = ApiRequestFactory.CreateRow();
                     row.AddEntry("CatalogName", catalog.GetCatalogName());
 
                     if (customCols != null)
@@ -557,7 +556,7 @@ namespace GoogleSheets
         /// </summary>
         /// <param name="catalogName">The catalog pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetSchemas(String catalogName)
+        private ExpressionList<Item> GetSchemas(String catalogName)
         {
             SchemaInfo[] catalogs = null;
             try
@@ -566,17 +565,17 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("GetCatalogs", ErrorContext.GetMessage(e), e);
+                throw new ApiException("GetCatalogs", Util.GetMessage(e), e);
             }
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (catalogs != null)
             {
                 for (int index = 0; index < catalogs.Length; index++)
                 {
                     SchemaInfo catalog = catalogs[index];
-                    JsonWriter row = ApiRequestFactory.CreateRow();
+                    Item row = ApiRequestFactory.CreateRow();
                     row.AddEntry("CatalogName", catalog.GetCatalogName());
                     row.AddEntry("SchemaName", catalog.GetSchemaName());
 
@@ -586,7 +585,7 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetTables(String catalogName, String schemaName, String tableName, String[] tableTypes, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetTables(String catalogName, String schemaName, String tableName, String[] tableTypes, ExpressionList<ExtraColumnSpec> customCols)
         {
             TableListOptions opts = new TableListOptions();
             // The catalog-schema expansion setting comes from the connection, while the sort
@@ -611,21 +610,21 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("", ErrorContext.GetMessage(e), e);
+                throw new ApiException("", Util.GetMessage(e), e);
             }
 
             // This branch runs when the query's value could not be passed through as-is. The raw
             // name is matched here on the returned list instead.
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
+            if (Util.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 TableInfo tableInfo = tables.GetTable(index);
                 row.AddEntry("CatalogName", tableInfo.GetCatalogName());
                 row.AddEntry("SchemaName", tableInfo.GetSchemaName());
@@ -651,10 +650,10 @@ namespace GoogleSheets
         /// Returns the identities affected by the last batch executed on the connection.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetIdentities()
+        private ExpressionList<Item> GetIdentities()
         {
             BatchInfo batch = connection.GetLastBatch();
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             if (batch != null)
             {
@@ -662,7 +661,7 @@ namespace GoogleSheets
                 // column, or the lookup fails. The Id value then falls back to an entry named
                 // "Id".
                 String keyColumn = FindKeyColumnName(batch.GetTable(), connection);
-                ExpressionList<JsonWriter> idResults = batch.GetResults();
+                ExpressionList<Item> idResults = batch.GetResults();
                 String batchId = batch.GetBatchId();
                 SqlParser query = batch.GetQuery();
                 // Statement types other than the four below, and batches without a query, report
@@ -694,23 +693,23 @@ namespace GoogleSheets
                 {
                     for (int i = 0; i < idResults.GetCount(); i++)
                     {
-                        JsonWriter idResult = idResults.ItemAt(i);
-                        JsonWriter row = ApiRequestFactory.CreateRow();
-                        row.AddEntry("Id", idResult.GetEntry(ErrorContext.IsEmpty(keyColumn) ? "Id" : keyColumn));
+                        Item idResult = idResults.ItemAt(i);
+                        Item row = ApiRequestFactory.CreateRow();
+                        row.AddEntry("Id", idResult.GetEntry(Util.IsEmpty(keyColumn) ? "Id" : keyColumn));
                         row.AddEntry("Batch", batchId);
                         row.AddEntry("Operation", queryType);
                         // A missing or unparsable Success value counts as a failure. A Message
                         // entry is only added when an error message exists.
-                        if (!ErrorContext.ToBoolean(idResult.GetEntry("Success"), false))
+                        if (!Util.ToBoolean(idResult.GetEntry("Success"), false))
                         {
                             String errorMessage = idResult.GetEntry("ErrorMessage");
                             String errorStatus = idResult.GetEntry("ErrorStatusCode");
-                            if (!ErrorContext.IsEmpty(errorMessage))
+                            if (!Util.IsEmpty(errorMessage))
                             {
                                 // The message combines status and text. For example, status "404"
                                 // and message "Not found" give "404:Not found". A message with no
                                 // status gives just "FAILED".
-                                String errorMsg = ErrorContext.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
+                                String errorMsg = Util.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
                                 row.AddEntry("Message", errorMsg);
                             }
                         }
@@ -721,11 +720,11 @@ namespace GoogleSheets
                 {
                     ResultInfoReader pagedReader = connection.GetResultInfoReader();
                     IResultSet res;
-                    TableInfo2 resultsMetadata;
+                    ColumnSet resultsMetadata;
                     try
                     {
                         res = pagedReader.Execute("LastResultInfo");
-                        resultsMetadata = new TableInfo2(res.GetMetadata());
+                        resultsMetadata = new ColumnSet(res.GetMetadata());
                     }
                     catch (System.Exception)
                     {
@@ -740,10 +739,10 @@ namespace GoogleSheets
                         int errorMessageColumn = resultsMetadata.IndexOf("ErrorMessage", null);
                         // -1 means there is no key column, and the Id entry is then omitted from
                         // every row.
-                        int idColumn = ErrorContext.IsEmpty(keyColumn) ? -1 : resultsMetadata.IndexOf(keyColumn, null);
+                        int idColumn = Util.IsEmpty(keyColumn) ? -1 : resultsMetadata.IndexOf(keyColumn, null);
                         while (res.Next())
                         {
-                            JsonWriter row = ApiRequestFactory.CreateRow();
+                            Item row = ApiRequestFactory.CreateRow();
                             if (idColumn > -1)
                                 row.AddEntry("Id", (string)res.GetValue(idColumn, 16));
                             row.AddEntry("Batch", batchId);
@@ -752,9 +751,9 @@ namespace GoogleSheets
                             {
                                 String errorMessage = (string)res.GetValue(errorMessageColumn, 16);
                                 String errorStatus = (string)res.GetValue(errorStatusColumn, 16);
-                                if (!ErrorContext.IsEmpty(errorMessage))
+                                if (!Util.IsEmpty(errorMessage))
                                 {
-                                    String errorMsg = ErrorContext.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
+                                    String errorMsg = Util.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
                                     row.AddEntry("Message", errorMsg);
                                 }
                             }
@@ -786,21 +785,21 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetIndexes(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetIndexes(String catalogName, String schemaName, String tableName)
         {
             IndexInfoList indexes = null;
             indexes = connection.GetIndexes(catalogName, schemaName, tableName);
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 indexes.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
+            if (Util.OneLevelUnwrap(table, null) && table != null)
                 indexes.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int index = 0; index < indexes.Count(); index++)
             {
                 IndexInfo idx = indexes.GetIndex(index);
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 row.AddEntry("CatalogName", idx.GetCatalogName());
                 row.AddEntry("SchemaName", idx.GetSchemaName());
@@ -825,20 +824,20 @@ namespace GoogleSheets
         /// <param name="tableName">The view pattern to limit which entries to return, null to not limit</param>
         /// <param name="customCols">The column descriptions for the 'CustomizedSysViews' config value</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetViews(String catalogName, String schemaName, String tableName, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetViews(String catalogName, String schemaName, String tableName, ExpressionList<ExtraColumnSpec> customCols)
         {
             TableInfoList tables = connection.GetViews(catalogName, schemaName, tableName);
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
+            if (Util.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 TableInfo tableInfo = tables.GetTable(index);
                 row.AddEntry("CatalogName", tableInfo.GetCatalogName());
                 row.AddEntry("SchemaName", tableInfo.GetSchemaName());
@@ -868,14 +867,14 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetTablesViews(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetTablesViews(String catalogName, String schemaName, String tableName)
         {
             // The false argument is passed straight to the connection.
             TableInfoList tables = connection.GetTablesAndViews(catalogName, schemaName, tableName, false);
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
+            if (Util.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
             // Unlike GetTables, the sort setting here is read from the connection, and sorting
@@ -883,7 +882,7 @@ namespace GoogleSheets
             if (connection.GetConfigAsBoolean(DbOptions.SortTables, true))
                 tables.Sort();
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < tables.Count(); index++)
             {
@@ -902,7 +901,7 @@ namespace GoogleSheets
                 // Only the type "TABLE" (case-insensitive) fills the custom table columns. Every
                 // other type, views included, fills the custom view columns and leaves the table
                 // ones null.
-                bool isTable = ErrorContext.EqualsIC("TABLE", tableInfo.GetTableType());
+                bool isTable = Util.EqualsIC("TABLE", tableInfo.GetTableType());
                 if (customTableColumns != null)
                 {
                     for (int i = 0; i < customTableColumns.GetCount(); i++)
@@ -932,9 +931,9 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
-            TableInfo2 columns = new TableInfo2();
+            ColumnSet columns = new ColumnSet();
             // Modes below 2 use the enhanced column listing, which includes pseudo columns. Modes
             // 2 and above use the plain column set, which mode 3 needs for IsKeyAt.
             if (options < 2)
@@ -952,7 +951,7 @@ namespace GoogleSheets
                 try
                 {
                     ColumnInfo[] infos = connection.GetColumns(catalogName, schemaName, tableName, cOpts);
-                    columns = new TableInfo2(infos);
+                    columns = new ColumnSet(infos);
                 }
                 catch (System.Exception e)
                 {
@@ -974,25 +973,25 @@ namespace GoogleSheets
                 }
             }
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 columns.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
+            if (Util.OneLevelUnwrap(table, null) && table != null)
                 columns.ApplyFilter(5, table, "TableName");
-            if (ErrorContext.OneLevelUnwrap(column, null) && column != null)
+            if (Util.OneLevelUnwrap(column, null) && column != null)
                 columns.ApplyFilter(5, column, "ColumnName");
 
             String pcs = connection.GetConnectionProperty("PseudoColumns");
             ExpressionList<PseudoColumnInfo> pc = ColumnFactory.ParsePseudoColumns(pcs, tableName);
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < columns.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 ColumnInfo columnInfo = columns.GetColumn(index);
 
-                bool isPseudoColumn = ErrorContext.ToBoolean(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+                bool isPseudoColumn = Util.ToBoolean(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
                 // With includePseudoColumns, only pseudo columns are returned. Without it, a
                 // pseudo column is returned only if the PseudoColumns connection property lists it
                 // for this table.
@@ -1011,7 +1010,7 @@ namespace GoogleSheets
                 }
                 // On top of any pattern filter, a given columnName must match exactly, ignoring
                 // case.
-                if (columnName != null && !ErrorContext.EqualsIC(columnName, columns.GetColumnName(index)))
+                if (columnName != null && !Util.EqualsIC(columnName, columns.GetColumnName(index)))
                 {
                     continue;
                 }
@@ -1034,7 +1033,7 @@ namespace GoogleSheets
                     datatypeName = dataTypeExtension.GetDataTypeName(columnInfo);
                 }
 
-                if (ErrorContext.IsEmpty(datatypeName))
+                if (Util.IsEmpty(datatypeName))
                 {
                     datatypeName = DataTypeNames.GetName(datatype);
                 }
@@ -1060,7 +1059,7 @@ namespace GoogleSheets
                 {
                     row.AddEntry("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
                 }
-                bool isArray = ErrorContext.ToBoolean(columnInfo.GetExtraInfo("IsArray"), false);
+                bool isArray = Util.ToBoolean(columnInfo.GetExtraInfo("IsArray"), false);
                 row.AddEntry("IsArray", isArray ? "true" : "false");
                 row.AddEntry("IsPseudoColumn", isPseudoColumn ? "true" : "false");
                 if (columnInfo.GetPrecision() > -1)
@@ -1097,9 +1096,9 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetKeyColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetKeyColumns(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
-            ExpressionList<JsonWriter> result;
+            ExpressionList<Item> result;
             if (options == 4)
             {
                 result = GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols);
@@ -1113,7 +1112,7 @@ namespace GoogleSheets
                 result = GetPrimaryKeys(catalogName, schemaName, tableName);
                 // In mode 2 the result is primary key rows followed by foreign key rows, in that
                 // order.
-                result.AddRange((ICollection<JsonWriter>)GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols));
+                result.AddRange((ICollection<Item>)GetForeignKeys(catalogName, schemaName, tableName, columnName, 5, includePseudoColumns, customCols));
             }
             return result;
         }
@@ -1125,10 +1124,10 @@ namespace GoogleSheets
         /// <param name="schemaName">The schema pattern to limit which entries to return, null to not limit</param>
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetPrimaryKeys(String catalogName, String schemaName, String tableName)
+        private ExpressionList<Item> GetPrimaryKeys(String catalogName, String schemaName, String tableName)
         {
-            TableInfo2 columns = connection.GetColumnSet(catalogName, schemaName, tableName);
-            TableInfo2 keys = new TableInfo2();
+            ColumnSet columns = connection.GetColumnSet(catalogName, schemaName, tableName);
+            ColumnSet keys = new ColumnSet();
             ColumnInfo[] infos = columns.ToArray();
             for (int r = 0; r < infos.Length; r++)
             {
@@ -1151,10 +1150,10 @@ namespace GoogleSheets
         /// <param name="tableName">The table pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetForeignKeys(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
+        private ExpressionList<Item> GetForeignKeys(String catalogName, String schemaName, String tableName, String columnName, int options, bool includePseudoColumns, ExpressionList<ExtraColumnSpec> customCols)
         {
             ForeignKeyInfo[] keys = new ForeignKeyInfo[0];
-            ExpressionList<JsonWriter> result;
+            ExpressionList<Item> result;
             if (options == 6)
             {
                 try
@@ -1192,23 +1191,23 @@ namespace GoogleSheets
         /// <param name="procedureName">The procedure pattern to limit which entries to return, null to not limit</param>
         /// <param name="procedureType">The procedure type to limit which entries to return, null to not limit</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetProcedures(String catalogName, String schemaName, String procedureName, String procedureType)
+        private ExpressionList<Item> GetProcedures(String catalogName, String schemaName, String procedureName, String procedureType)
         {
             ProcedureInfoList procedures = connection.GetProcedures(catalogName, schemaName, procedureName, false);
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 procedures.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(procedure, null) && procedure != null)
+            if (Util.OneLevelUnwrap(procedure, null) && procedure != null)
                 procedures.ApplyFilter(5, procedure, "ProcedureName");
             // Procedure type is always filtered client-side, using the value as given.
-            if (!ErrorContext.IsEmpty(procedureType))
+            if (!Util.IsEmpty(procedureType))
                 procedures.ApplyFilter(5, procedureType, "ProcedureType");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < procedures.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 SpInfo sp = procedures.GetProcedure(index);
 
                 row.AddEntry("CatalogName", sp.GetCatalogName());
@@ -1230,26 +1229,26 @@ namespace GoogleSheets
         /// <param name="procedureName">The procedure pattern to limit which entries to return, null to not limit</param>
         /// <param name="columnName">The column pattern to limit which results to return, null to not limit.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetParameters(String catalogName, String schemaName, String procedureName, String columnName)
+        private ExpressionList<Item> GetParameters(String catalogName, String schemaName, String procedureName, String columnName)
         {
             ParameterInfoList parms = connection.GetProcedureParameters(catalogName, schemaName, procedureName);
 
-            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
+            if (Util.OneLevelUnwrap(schema, null) && schema != null)
                 parms.ApplyFilter(5, schema, "SchemaName");
-            if (ErrorContext.OneLevelUnwrap(procedure, null) && procedure != null)
+            if (Util.OneLevelUnwrap(procedure, null) && procedure != null)
                 parms.ApplyFilter(5, procedure, "ProcedureName");
-            if (ErrorContext.OneLevelUnwrap(column, null) && column != null)
+            if (Util.OneLevelUnwrap(column, null) && column != null)
                 parms.ApplyFilter(5, column, "ColumnName");
             // A ColumnName taken from the criteria without qualifier removal is applied as a
             // second filter after the stripped one.
-            if (!ErrorContext.IsEmpty(columnName))
+            if (!Util.IsEmpty(columnName))
                 parms.ApplyFilter(5, columnName, "ColumnName");
 
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             for (int index = 0; index < parms.Count(); index++)
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
 
                 SpParameterInfo param = parms.GetParameter(index);
 
@@ -1268,7 +1267,7 @@ namespace GoogleSheets
                 row.AddEntry("IsNullable", Convert.ToString(param.GetIsNullable()));
                 row.AddEntry("IsRequired", Convert.ToString(param.GetIsRequired()));
 
-                bool isArray = ErrorContext.ToBoolean(param.GetExtraInfo("IsArray"), false);
+                bool isArray = Util.ToBoolean(param.GetExtraInfo("IsArray"), false);
                 row.AddEntry("IsArray", isArray ? "true" : "false");
 
                 row.AddEntry("Description", param.GetDescription());
@@ -1279,9 +1278,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetStatistics(String connectionId, String id)
+        private ExpressionList<Item> GetStatistics(String connectionId, String id)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             RunningQuery[] stats = QueryStatsRepository.GetQueries(connectionId, id);
             for (int i = 0; i < stats.Length; i++)
@@ -1291,14 +1290,14 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetSyncs(string query)
+        private ExpressionList<Item> GetSyncs(string query)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             SqlReplicateStatement rep = null;
             // An empty Query value means no statement is parsed, and a null statement is passed to
             // Populate.
-            if (!ErrorContext.IsEmpty(query))
+            if (!Util.IsEmpty(query))
                 rep = SqlParser.Parse(query).GetReplicate();
 
             ReplicationStatus manager = ReplicationStatus.Get(connection, connection.GetHandle());
@@ -1306,7 +1305,7 @@ namespace GoogleSheets
 
             while (manager.Next())
             {
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("ReplicateId", manager.GetReplicateId());
                 row.AddEntry("Query", manager.GetQuery());
                 row.AddEntry("Source", manager.GetSource());
@@ -1327,9 +1326,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private static JsonWriter ToDataRow(RunningQuery stat)
+        private static Item ToDataRow(RunningQuery stat)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Id", stat.Id);
             row.AddEntry("ConnectionId", stat.ConnectionId);
             row.AddEntry("Sql", stat.Sql);
@@ -1339,14 +1338,13 @@ namespace GoogleSheets
             row.AddEntry("StartTime", stat.StartTime == null ? null : stat.StartTime.ToUTCString("yyyy-MM-dd HH:mm:ss"));
             row.AddEntry("AffectedRows", Convert.ToString(stat.AffectedRows));
 
-            JsonWriter r = row;
-            return r;
+            return row;
         }
 
-        private TableInfo2 Sys_Catalogs()
+        private ColumnSet Sys_Catalogs()
         {
             // Each Sys_* method builds its column list once under columnsLock. Later calls copy
-            // the cached list into a new TableInfo2.
+            // the cached list into a new ColumnSet.
             lock (columnsLock)
             {
                 if (catalogColumns == null)
@@ -1366,11 +1364,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(catalogColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(catalogColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Schemas()
+        private ColumnSet Sys_Schemas()
         {
             lock (columnsLock)
             {
@@ -1382,11 +1380,11 @@ namespace GoogleSheets
                     schemaColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(schemaColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(schemaColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_TablesViews()
+        private ColumnSet Sys_TablesViews()
         {
             lock (columnsLock)
             {
@@ -1412,7 +1410,7 @@ namespace GoogleSheets
                         }
                     }
 
-                    tablesViewsColumnIndex = new JsonObjectMap();
+                    tablesViewsColumnIndex = new ObjectMap();
                     // The loop stops at ordinal, which counts every column added above, custom
                     // ones included.
                     for (int i = 0; i < ordinal; i++)
@@ -1421,11 +1419,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(tablesViewsColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tablesViewsColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Tables()
+        private ColumnSet Sys_Tables()
         {
             lock (columnsLock)
             {
@@ -1449,11 +1447,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(tableColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tableColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Views()
+        private ColumnSet Sys_Views()
         {
             lock (columnsLock)
             {
@@ -1477,11 +1475,11 @@ namespace GoogleSheets
                     }
                 }
             }
-            TableInfo2 result = new TableInfo2(viewColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(viewColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Information()
+        private ColumnSet Sys_Information()
         {
             lock (columnsLock)
             {
@@ -1501,11 +1499,11 @@ namespace GoogleSheets
                     informationColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(informationColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(informationColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_TableColumns()
+        private ColumnSet Sys_TableColumns()
         {
             lock (columnsLock)
             {
@@ -1516,11 +1514,11 @@ namespace GoogleSheets
                     AddColumnDefinitions(tableColumnColumns, "EvdeFen", "GoogleSheets", "sys_tablecolumns", customTableColumnColumns);
                 }
             }
-            TableInfo2 result = new TableInfo2(tableColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(tableColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ViewColumns()
+        private ColumnSet Sys_ViewColumns()
         {
             lock (columnsLock)
             {
@@ -1531,7 +1529,7 @@ namespace GoogleSheets
                     AddColumnDefinitions(viewColumnColumns, "EvdeFen", "GoogleSheets", "sys_viewcolumns", customViewColumnColumns);
                 }
             }
-            TableInfo2 result = new TableInfo2(viewColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(viewColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
@@ -1560,7 +1558,7 @@ namespace GoogleSheets
             columns.Add(ColumnFactory.Create(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
             columns.Add(ColumnFactory.Create(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
             columns.Add(ColumnFactory.Create(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-            JsonObjectMap extraInfo = new JsonObjectMap();
+            ObjectMap extraInfo = new ObjectMap();
             extraInfo.Put("IsPseudoColumn", "true");
             // Only this column carries IsPseudoColumn extra info, which marks it as a pseudo
             // column of the metadata table itself.
@@ -1575,7 +1573,7 @@ namespace GoogleSheets
             }
         }
 
-        private TableInfo2 Sys_Identity()
+        private ColumnSet Sys_Identity()
         {
             lock (columnsLock)
             {
@@ -1589,11 +1587,11 @@ namespace GoogleSheets
                     identityColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(identityColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(identityColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Indexes()
+        private ColumnSet Sys_Indexes()
         {
             lock (columnsLock)
             {
@@ -1613,11 +1611,11 @@ namespace GoogleSheets
                     indexColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(indexColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(indexColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Procedures()
+        private ColumnSet Sys_Procedures()
         {
             lock (columnsLock)
             {
@@ -1632,11 +1630,11 @@ namespace GoogleSheets
                     procedureColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(procedureColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(procedureColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ProcedureParameters()
+        private ColumnSet Sys_ProcedureParameters()
         {
             lock (columnsLock)
             {
@@ -1661,11 +1659,11 @@ namespace GoogleSheets
                     procedureParameterColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(procedureParameterColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(procedureParameterColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_KeyColumns()
+        private ColumnSet Sys_KeyColumns()
         {
             lock (columnsLock)
             {
@@ -1687,11 +1685,11 @@ namespace GoogleSheets
                     keyColumnColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(keyColumnColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(keyColumnColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_ForeignKeys()
+        private ColumnSet Sys_ForeignKeys()
         {
             lock (columnsLock)
             {
@@ -1713,11 +1711,11 @@ namespace GoogleSheets
                     foreignKeyColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(foreignKeyColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(foreignKeyColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Connection_Properties()
+        private ColumnSet Sys_Connection_Properties()
         {
             lock (columnsLock)
             {
@@ -1737,11 +1735,11 @@ namespace GoogleSheets
                     connectionPropertyColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(connectionPropertyColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(connectionPropertyColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_SQLInfo()
+        private ColumnSet Sys_SQLInfo()
         {
             lock (columnsLock)
             {
@@ -1753,11 +1751,11 @@ namespace GoogleSheets
                     sqlInfoColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(sqlInfoColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(sqlInfoColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_QueryStats()
+        private ColumnSet Sys_QueryStats()
         {
             lock (columnsLock)
             {
@@ -1774,11 +1772,11 @@ namespace GoogleSheets
                     queryStatsColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(queryStatsColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(queryStatsColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_SyncStatus()
+        private ColumnSet Sys_SyncStatus()
         {
             lock (columnsLock)
             {
@@ -1798,11 +1796,11 @@ namespace GoogleSheets
                     syncStatusColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(syncStatusColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(syncStatusColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
-        private TableInfo2 Sys_Options()
+        private ColumnSet Sys_Options()
         {
             lock (columnsLock)
             {
@@ -1814,7 +1812,7 @@ namespace GoogleSheets
                     optionColumns.Add(ColumnFactory.Create("EvdeFen", "GoogleSheets", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            TableInfo2 result = new TableInfo2(optionColumns.ToTypedArray(typeof(ColumnInfo)));
+            ColumnSet result = new ColumnSet(optionColumns.ToTypedArray(typeof(ColumnInfo)));
             return result;
         }
 
@@ -1876,14 +1874,14 @@ namespace GoogleSheets
                         String value = tokenizer.NextToken().Value;
                         if (!tokenizer.EOF())
                             throw new ApiException("ParseReference", MessageFormatter.Format("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
-                        if (!ErrorContext.IsEmpty(name) && !ErrorContext.IsEmpty(value))
+                        if (!Util.IsEmpty(name) && !Util.IsEmpty(value))
                             customCols.Add(new ExtraColumnSpec(name, value));
                     }
                     catch (System.Exception e)
                     {
                         // Every parse failure, including the trailing-token error above, is
                         // rethrown with its message.
-                        throw new ApiException("", ErrorContext.GetMessage(e), e);
+                        throw new ApiException("", Util.GetMessage(e), e);
                     }
                 }
             }
@@ -1891,13 +1889,13 @@ namespace GoogleSheets
             return customCols;
         }
 
-        private ExpressionList<JsonWriter> OnlyForeignKeyRows(ForeignKeyInfo[] keys, string foreignKeyType)
+        private ExpressionList<Item> OnlyForeignKeyRows(ForeignKeyInfo[] keys, string foreignKeyType)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < keys.Length; i++)
             {
                 ForeignKeyInfo key = keys[i];
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("CatalogName", key.GetFkCatalogName());
                 row.AddEntry("SchemaName", key.GetFkSchemaName());
                 row.AddEntry("TableName", key.GetFkTableName());
@@ -1920,13 +1918,13 @@ namespace GoogleSheets
             return results;
         }
 
-        private static ExpressionList<JsonWriter> OnlyPrimaryKeyRows(ColumnInfo[] keys)
+        private static ExpressionList<Item> OnlyPrimaryKeyRows(ColumnInfo[] keys)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < keys.Length; i++)
             {
                 ColumnInfo key = keys[i];
-                JsonWriter row = ApiRequestFactory.CreateRow();
+                Item row = ApiRequestFactory.CreateRow();
                 row.AddEntry("CatalogName", key.GetCatalogName());
                 row.AddEntry("SchemaName", key.GetSchemaName());
                 row.AddEntry("TableName", key.GetTableName());
@@ -1934,7 +1932,7 @@ namespace GoogleSheets
                 row.AddEntry("IsKey", "true");
                 row.AddEntry("IsForeignKey", "false");
                 String primaryKeyName = key.GetExtraInfo("PrimaryKeyName");
-                if (!ErrorContext.IsEmpty(primaryKeyName))
+                if (!Util.IsEmpty(primaryKeyName))
                     row.AddEntry("PrimaryKeyName", primaryKeyName);
                 results.Add(row);
             }
@@ -1945,19 +1943,19 @@ namespace GoogleSheets
         /// Only LIKE (case-insensitive) and = are supported, and both compare without regard to
         /// case. Any other operator, or a row without the column, drops the row.
         /// </summary>
-        private static ExpressionList<JsonWriter> FilterRows(String columnName, String op, String value, ExpressionList<JsonWriter> rows)
+        private static ExpressionList<Item> FilterRows(String columnName, String op, String value, ExpressionList<Item> rows)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             for (int i = 0; i < rows.GetCount(); i++)
             {
-                JsonWriter row = rows.ItemAt(i);
+                Item row = rows.ItemAt(i);
                 String rowValue = row.GetEntry(columnName);
                 if (rowValue != null)
                 {
                     bool matches = false;
                     if (StringHelper.EqualsIgnoreCase(op, "LIKE"))
                     {
-                        matches = LikeMatcher.IsMatch(rowValue, ErrorContext.ToLikePattern(value));
+                        matches = LikeMatcher.IsMatch(rowValue, Util.ToLikePattern(value));
                     }
                     else if (op.Equals("="))
                     {
@@ -1970,9 +1968,9 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetSQLInfo(SqlConditionNode criteria, ConnectionHandle handle)
+        private ExpressionList<Item> GetSQLInfo(SqlConditionNode criteria, ConnectionHandle handle)
         {
-            ExpressionList<JsonWriter> results = GetSQLInfoDataRows(handle);
+            ExpressionList<Item> results = GetSQLInfoDataRows(handle);
             // Only a single comparison on a column is applied. Compound criteria such as AND or OR
             // leave all rows in place, and the outer query handles them.
             if (criteria is SqlCriteria)
@@ -1997,9 +1995,9 @@ namespace GoogleSheets
         /// <summary>
         /// The same single-condition filtering as GetSQLInfo, applied to the option rows.
         /// </summary>
-        private static ExpressionList<JsonWriter> GetOptions(SqlConditionNode criteria)
+        private static ExpressionList<Item> GetOptions(SqlConditionNode criteria)
         {
-            ExpressionList<JsonWriter> results = GetOptions();
+            ExpressionList<Item> results = GetOptions();
             if (criteria is SqlCriteria)
             {
                 SqlCriteria crit = (SqlCriteria)criteria;
@@ -2019,11 +2017,11 @@ namespace GoogleSheets
             return results;
         }
 
-        private ExpressionList<JsonWriter> GetInformation()
+        private ExpressionList<Item> GetInformation()
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Product", ProviderSettings.GetDefaultSetting("Product"));
             row.AddEntry("Version", ProviderSettings.GetDefaultSetting("Version"));
             row.AddEntry("Datasource", ProviderSettings.GetDefaultSetting("Datasource"));
@@ -2044,9 +2042,9 @@ namespace GoogleSheets
         /// </summary>
         /// <param name="handle">The connection used to look up the processing chain.</param>
         /// <returns>An list of rows</returns>
-        private ExpressionList<JsonWriter> GetSQLInfoDataRows(ConnectionHandle handle)
+        private ExpressionList<Item> GetSQLInfoDataRows(ConnectionHandle handle)
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
             String aggregates = "";
             if (this.BoolConfig("aggs"))
             {
@@ -2058,7 +2056,7 @@ namespace GoogleSheets
             results.Add(GetSysSQLInfoDataRow("COUNT", this.BoolConfig("count") ? "YES" : "NO"));
             results.Add(GetSysSQLInfoDataRow("IDENTIFIER_QUOTE_OPEN_CHAR", connection.GetConfigAsString(DbOptions.IdentifierOpenQuote, "[")));
             results.Add(GetSysSQLInfoDataRow("IDENTIFIER_QUOTE_CLOSE_CHAR", connection.GetConfigAsString(DbOptions.IdentifierCloseQuote, "]")));
-            DescriptionBuilder sb = new DescriptionBuilder();
+            TextBuilder sb = new TextBuilder();
             // Operators are joined with ", ", for example "=, <>". With no operators the value is
             // "".
             if (GetSupportedOperatorsFromPoem() != null)
@@ -2149,9 +2147,9 @@ namespace GoogleSheets
         /// Returns the configured options and their current values.
         /// </summary>
         /// <returns>An list of rows</returns>
-        private static ExpressionList<JsonWriter> GetOptions()
+        private static ExpressionList<Item> GetOptions()
         {
-            ExpressionList<JsonWriter> results = new ExpressionList<JsonWriter>();
+            ExpressionList<Item> results = new ExpressionList<Item>();
 
             // Every option whose value is set and has a simple type is listed.
             Array options = Enum.GetValues(typeof(DbOptions));
@@ -2171,7 +2169,7 @@ namespace GoogleSheets
                         }
                         else if (val is String[])
                         {
-                            DescriptionBuilder str = new DescriptionBuilder();
+                            TextBuilder str = new TextBuilder();
                             String[] vals = (String[])val;
                             // Array values are joined with commas and no spaces, for example
                             // {"a","b"} gives "a,b".
@@ -2221,10 +2219,10 @@ namespace GoogleSheets
             String result;
             // Configured names are trimmed, upper-cased and joined with commas, for example " left
             // , concat" gives "LEFT,CONCAT". An empty setting gives the default list.
-            if (!ErrorContext.IsEmpty(functions))
+            if (!Util.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
-                foreach (String function in ErrorContext.Split(functions, ','))
+                TextBuilder sb = new TextBuilder();
+                foreach (String function in Util.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2246,10 +2244,10 @@ namespace GoogleSheets
         {
             String result;
             // The same normalising as EnumStringFunctions, with a numeric default list.
-            if (!ErrorContext.IsEmpty(functions))
+            if (!Util.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
-                foreach (String function in ErrorContext.Split(functions, ','))
+                TextBuilder sb = new TextBuilder();
+                foreach (String function in Util.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2271,10 +2269,10 @@ namespace GoogleSheets
         {
             String result;
             // The same normalising, with a date and time default list.
-            if (!ErrorContext.IsEmpty(functions))
+            if (!Util.IsEmpty(functions))
             {
-                DescriptionBuilder sb = new DescriptionBuilder();
-                foreach (String function in ErrorContext.Split(functions, ','))
+                TextBuilder sb = new TextBuilder();
+                foreach (String function in Util.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2292,17 +2290,17 @@ namespace GoogleSheets
             return result;
         }
 
-        private static JsonWriter GetSysSQLInfoDataRow(String Name, String Value)
+        private static Item GetSysSQLInfoDataRow(String Name, String Value)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("NAME", Name);
             row.AddEntry("VALUE", Value);
             return row;
         }
 
-        private static JsonWriter GetOption(String name, String value)
+        private static Item GetOption(String name, String value)
         {
-            JsonWriter row = ApiRequestFactory.CreateRow();
+            Item row = ApiRequestFactory.CreateRow();
             row.AddEntry("Name", name);
             row.AddEntry("Value", value);
             return row;
@@ -2326,14 +2324,14 @@ namespace GoogleSheets
         {
             // An empty tableType falls back to the table's own type. The extra info IsUpdateable
             // wins if present. Otherwise views default to "false" and everything else to "true".
-            if (ErrorContext.IsEmpty(tableType))
+            if (Util.IsEmpty(tableType))
                 tableType = table.GetTableType();
             bool defaut;
-            if (ErrorContext.EqualsIC("VIEW", tableType))
+            if (Util.EqualsIC("VIEW", tableType))
                 defaut = false;
             else
                 defaut = true;
-            string result = ErrorContext.ToBoolean(table.GetExtraInfo("IsUpdateable"), defaut) ? "true" : "false";
+            string result = Util.ToBoolean(table.GetExtraInfo("IsUpdateable"), defaut) ? "true" : "false";
             return result;
         }
 
@@ -2420,7 +2418,7 @@ namespace GoogleSheets
                     QueryParameter parameter = SqlApiHelpers.FindParameterByName(parameters, ((SqlValueExpression)columns[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw ErrorFactory5.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)columns[i]).GetParameterName() }));
+                        throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)columns[i]).GetParameterName() }));
                     }
                     results[i] = parameter.GetValueAsString();
                 }
@@ -2477,7 +2475,7 @@ namespace GoogleSheets
                 QueryParameter parameter = SqlApiHelpers.FindParameterByName(parameters, ((SqlValueExpression)exp).GetParameterName());
                 if (parameter == null)
                 {
-                    throw ErrorFactory5.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)exp).GetParameterName() }));
+                    throw MetadataErrorFactory.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)exp).GetParameterName() }));
                 }
                 return parameter.GetValueAsString();
             }
@@ -2505,7 +2503,7 @@ namespace GoogleSheets
             public bool HasSameName(ExtraColumnSpec obj)
             {
                 bool result;
-                if (ErrorContext.EqualsIC(this.OutputName, obj.OutputName))
+                if (Util.EqualsIC(this.OutputName, obj.OutputName))
                 {
                     result = true;
                 }

@@ -8,7 +8,7 @@ namespace GoogleSheets
 	/// </summary>
 	internal class MirrorRowProcessor : RowProcessor
 	{
-		private JsonObjectMap mirrorMap;
+		private ObjectMap mirrorMap;
 		private IRequestContext context;
 		private bool mapped;
 		private string tableName;
@@ -18,23 +18,23 @@ namespace GoogleSheets
 			this.tableName = a.HY("transform:tableName");
 			this.columns = SqlApiHelpers.GetColumnSet(a, this.tableName);
 			this.context = a;
-			this.mirrorMap = new JsonObjectMap();
+			this.mirrorMap = new ObjectMap();
 			this.mapped = false;
 		}
 
-        private TableInfo2 columns = new TableInfo2();
+        private ColumnSet columns = new ColumnSet();
 
-		public override void ProcessRow(JsonWriter a)
+		public override void ProcessRow(Item a)
 		{
 			// The mapping is built from the first row's column map, so later rows must have the
 			// same layout.
 			if (!mapped)
 			{
-				SqlApiHelpers.MapResultColumns((JsonObjectMap)a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
+				SqlApiHelpers.MapResultColumns(a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
 				mapped = true;
 			}
 
-			SqlApiHelpers.CopyMatchedValues((JsonObjectMap)a.Ha(), (ObjectList)a.HY(), mirrorMap);
+			SqlApiHelpers.CopyMatchedValues(a.Ha(), a.HY(), mirrorMap);
 		}
 	}
 }

@@ -9,7 +9,7 @@ namespace GoogleSheets
     /// </summary>
     internal abstract class PagedQueryHandler : IApiMethod, IDescribed
     {
-        private ExpressionList<JsonWriter> pendingRows;
+        private ExpressionList<Item> pendingRows;
         private int pageSize;
         private int rowCount;
         private IRequestContext context;
@@ -29,14 +29,14 @@ namespace GoogleSheets
 
             this.context = a;
 
-            pendingRows = new ExpressionList<JsonWriter>();
+            pendingRows = new ExpressionList<Item>();
             // PageSize defaults to 100 when the connection does not set it.
             pageSize = conn.K("PageSize", 100);
 
 
             // On a continuation request, rowCount starts above pageSize, so every record is
             // written straight away and no header is built.
-            if (!ErrorContext.fY(a.HY("rows@next")))
+            if (!Util.fY(a.HY("rows@next")))
             {
                 rowCount = pageSize + 1;
                 a.UU(this.CreateHandler(), a.lG(), this, null);
@@ -59,7 +59,7 @@ namespace GoogleSheets
         /// Stores the results to be later set.
         /// </summary>
         /// <param name="a"></param>
-        public void AddRecord(JsonWriter a)
+        public void AddRecord(Item a)
         {
             // Once rowCount reaches pageSize, FlushPage runs on each record; after the first call
             // it finds no buffered rows and writes only this record. With a page size of 100, rows
@@ -85,7 +85,7 @@ namespace GoogleSheets
                 // the first page are not described.
                 var header = new ColumnTypeRegistry();
                 {
-                    ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                    ItemEnumerator<Item> oL = pendingRows.CreateEnumerator();
                     try
                     {
                         while (oL.MoveNext())
@@ -116,7 +116,7 @@ namespace GoogleSheets
                 {
                     // The paging marker is a field, not a data column, so it is never written as a
                     // column.
-                    if (!ErrorContext.YP(k, "rows@next"))
+                    if (!Util.YP(k, "rows@next"))
                     {
                         ConnectionHelpers.WriteColumnInfo(this.context, new EvdeFen.Sql.ColumnInfo(count++, this.tableName, this.tableName, k, k, ColumnFactory.X(header.GetTypeName(k)), header.GetLength(k)));
                     }
@@ -137,12 +137,12 @@ namespace GoogleSheets
         private void WritePendingRows()
         {
             {
-                ItemEnumerator<JsonWriter> oL = pendingRows.CreateEnumerator();
+                ItemEnumerator<Item> oL = pendingRows.CreateEnumerator();
                 try
                 {
                     while (oL.MoveNext())
                     {
-                        JsonWriter itr = oL.Current;
+                        Item itr = oL.Current;
                         this.WriteRow(itr);
                     }
                 }
@@ -160,7 +160,7 @@ namespace GoogleSheets
             pendingRows.Clear();
         }
 
-        private void WriteRow(JsonWriter a)
+        private void WriteRow(Item a)
         {
             // The request row is reset before each write so values from the previous row are not
             // carried over.

@@ -6,8 +6,8 @@ namespace GoogleSheets {
 	/// on.
 	/// </summary>
 	internal abstract class PagedReadOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
-		protected internal JsonObjectMap currentRow=null;
-		protected internal JsonObjectMap request=new JsonObjectMap();
+		protected internal ObjectMap currentRow=null;
+		protected internal ObjectMap request=new ObjectMap();
 		protected internal PageProvider pageProvider;
 		protected internal int rowCount=0;
 		protected internal int defaultPageSize;
@@ -28,9 +28,9 @@ namespace GoogleSheets {
 			nextPageToken=dbf.Hr("rows@next");
 			pageProvider=(PageProvider)(object)context.Hb("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
-			defaultPageSize=pageSize=ErrorContext.YD(dbf.Hr("PageSize"),500);
+			defaultPageSize=pageSize=Util.YD(dbf.Hr("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
-			clientSidePaging=ErrorContext.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
+			clientSidePaging=Util.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
 		}
 		public virtual void Send() {
 			GetSpreadsheetId();
@@ -42,9 +42,9 @@ namespace GoogleSheets {
 			if(clientSidePaging) {
 				// With client paging and no next token, the next page is served from the page
 				// provider and no request is sent.
-				if(ErrorContext.fY(nextPageToken)) {
+				if(Util.fY(nextPageToken)) {
 					((PagingHelper)(object)pageProvider).v(pageSize);
-					((PagingHelper)(object)pageProvider).n(ErrorContext.YD(currentOffset,0));
+					((PagingHelper)(object)pageProvider).n(Util.YD(currentOffset,0));
 					pageProvider.aT("foo");
 					sendRequest=false;
 					return;
@@ -53,10 +53,10 @@ namespace GoogleSheets {
 							0
 						};
 				// Token is decoded from position 0 into the offset used by the statement below.
-				currentOffset=ErrorContext.fP(PagingHelper.O(nextPageToken,position));
+				currentOffset=Util.fP(PagingHelper.O(nextPageToken,position));
 			} else {
 				// Offset falls back to the previous one and then to "0".
-				currentOffset=ErrorContext.YI(nextPageToken,ErrorContext.YI(currentOffset,"0"));
+				currentOffset=Util.YI(nextPageToken,Util.YI(currentOffset,"0"));
 			}
 			if(((OperationContext)this).d!=null) {
 				((OperationContext)this).d.SetScanDepth(defaultPageSize);
@@ -68,23 +68,23 @@ namespace GoogleSheets {
 			// request is sent.
 			for(int index=0;index<dbg.A();index+=1) {
 				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
-				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
+				if(!Util.fY(column.GetExtraInfo("other:aggregate"))) {
 					string aggregatePath=N+column.GetExtraInfo("other:aggregate");
 					base.s.B(column.GetColumnName(),aggregatePath);
 				}
 				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
-				if(!ErrorContext.fY(delimitedPath)) {
+				if(!Util.fY(delimitedPath)) {
 					base.s.R(column.GetColumnName(),delimitedPath);
 				}
 				OnColumn(column);
 			}
 			if(((OperationContext)this).d!=null) {
-				JsonEnumerator keys=((OperationContext)this).d.GetConditions().n();
+				KeyEnumerator keys=((OperationContext)this).d.GetConditions().n();
 				while(keys.HS()) {
 					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
-					if(filter.GetColumnInfo()!=null&&ErrorContext.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
+					if(filter.GetColumnInfo()!=null&&Util.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
 						dbf.YT(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
 					}
 				}
@@ -108,24 +108,24 @@ namespace GoogleSheets {
 			return;
 		}
 
-		public virtual void OnRowRead(JsonWriter row) {
+		public virtual void OnRowRead(Item row) {
 			return;
 		}
 
-		public virtual void OnRowStart(JsonWriter row) {
+		public virtual void OnRowStart(Item row) {
 			return;
 		}
 
-		public virtual void OnRowEnd(JsonWriter row) {
+		public virtual void OnRowEnd(Item row) {
 			P.le();
 			return;
 		}
 
-		public virtual void ProcessRow(JsonWriter row) {
+		public virtual void ProcessRow(Item row) {
 			rowCount++;
 			if(currentRow==null) {
 				// Only the first row is kept in currentRow.
-				currentRow=(JsonObjectMap)(object)row.Ha();
+				currentRow=row.Ha();
 			}
 			OnRowStart(row);
 			OnRowRead(row);

@@ -8,16 +8,16 @@ namespace GoogleSheets
         public override void Initialize(IRequestContext a)
         {
             // The key column defaults to "Id" when KeyAttr is not set.
-            string text = ErrorContext.YI(a.HY("KeyAttr"), "Id");
+            string text = Util.YI(a.HY("KeyAttr"), "Id");
             this.keyAttribute = text;
             this.urlParam = a.HY("UrlParam");
             this.rowCount = 0;
-            this.pageSize = ErrorContext.YD(a.HY(PageSizeKey), -1);
+            this.pageSize = Util.YD(a.HY(PageSizeKey), -1);
             // A single-row request starts with isPaged false.
-            this.isPaged = !ErrorContext.Ys(a.HY("isSingleRow"), false);
+            this.isPaged = !Util.Ys(a.HY("isSingleRow"), false);
         }
 
-        public override void OnRow(JsonWriter a)
+        public override void OnRow(Item a)
         {
             // isPaged becomes true once this page has delivered pageSize rows; a shorter page
             // leaves it false and paging stops. With the default pageSize of -1 it is true from
@@ -25,7 +25,7 @@ namespace GoogleSheets
             this.isPaged = ++this.rowCount >= this.pageSize;
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
             this.keyValue = a.Hr(this.keyAttribute);
         }
@@ -34,7 +34,7 @@ namespace GoogleSheets
         {
             string text = a.HY("url");
             // An empty key means no row was seen, so the page URL is left unchanged.
-            bool flag = !ErrorContext.fY(this.keyValue);
+            bool flag = !Util.fY(this.keyValue);
             if (flag)
             {
                 string str = "&" + this.urlParam + "=";

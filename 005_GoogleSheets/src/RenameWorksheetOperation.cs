@@ -40,7 +40,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            if (Util.s()) Util.OU(context, null);
             Config = context;
 
             // Get the access token
@@ -55,30 +55,30 @@ namespace GoogleSheets
             string name = context.HY("name");
 
             // Work out the operation's feed url
-            if (!ErrorContext.fY(feedLink))
+            if (!Util.fY(feedLink))
             {
                 feedUrl = feedLink;
             }
-            else if (!ErrorContext.fY(spreadsheetId))
+            else if (!Util.fY(spreadsheetId))
             {
                 feedUrl = GoogleSheetsBase.FeedsBaseUrl + @"worksheets/" + StringHelper.L(spreadsheetId, spreadsheetId.LastIndexOf("/") + 1) + @"/private/full";
             }
             else
             {
-                if (!ErrorContext.fY(name))
+                if (!Util.fY(name))
                 {
                     feedUrl = FindContentSource(context, token);
-                    if (ErrorContext.fY(feedUrl))
-                        throw ErrorFactory2.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
+                    if (Util.fY(feedUrl))
+                        throw ApiErrorFactory.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ErrorFactory2.j("RenameWorksheetException", "The feed link, Id, or name must be specified.");
+                    throw ApiErrorFactory.j("RenameWorksheetException", "The feed link, Id, or name must be specified.");
                 }
             }
 
             // Get spreadsheet information
-            JsonWriter parameters = context.lo();
+            Item parameters = context.lo();
             foreach (string key in context.lG().HP())
             {
                 parameters.YT(key, context.HY(key));
@@ -88,7 +88,7 @@ namespace GoogleSheets
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
             string oldName = context.HY("oldName");
-            foreach (JsonWriter sheet in context.ao(new ListWorksheetsOperation(), parameters))
+            foreach (Item sheet in context.ao(new ListWorksheetsOperation(), parameters))
             {
                 if (sheet.Hr("ggl:sheetname").Equals(oldName))
                 {
@@ -98,9 +98,9 @@ namespace GoogleSheets
                     break;
                 }
             }
-            if (ErrorContext.fY(editLink))
+            if (Util.fY(editLink))
             {
-                throw ErrorFactory2.j("RenameWorksheetException",
+                throw ApiErrorFactory.j("RenameWorksheetException",
                     "Sheet cannot be renamed: No sheet with name {0} can be found.", oldName);
             }
 
@@ -110,7 +110,7 @@ namespace GoogleSheets
             string newName = context.HY("newName");
             string xml = BuildWorksheetXml(newName, rowCount, colCount);
 
-            JsonObjectMap headers = new JsonObjectMap();
+            ObjectMap headers = new ObjectMap();
             headers.p("If-Match", "*");
 
             // Send the rename request

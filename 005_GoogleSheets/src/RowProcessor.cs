@@ -34,7 +34,7 @@ namespace GoogleSheets
         {
         }
 
-        public virtual void OnRow(JsonWriter a)
+        public virtual void OnRow(Item a)
         {
         }
 
@@ -44,8 +44,7 @@ namespace GoogleSheets
         /// </summary>
         public virtual bool HasRows()
         {
-            bool a = true;
-            return a;
+            return true;
         }
 
         public virtual bool HasHeader()
@@ -60,6 +59,6 @@ namespace GoogleSheets
             return a;
         }
 
-        public abstract void ProcessRow(JsonWriter row);
+        public abstract void ProcessRow(Item row);
     }
 }

@@ -81,7 +81,7 @@ internal class RssDataQuery
                 nodeUri = GetNodeUri(child);
                 nodePrefix = GetNodePrefix(child);
                 localName = GetNodeLocalName(child);
-                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
+                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
                 {
                     // Registering the namespace before matching lets later lookups address these
                     // nodes through the synthetic prefix.
@@ -126,7 +126,7 @@ internal class RssDataQuery
                         nodePrefix = GetNodePrefix(child);
                         // Only when no exact match exists are names under a synthetic namespace
                         // compared without their prefix.
-                        if (!stepFound && !ErrorContext.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
+                        if (!stepFound && !Util.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
                         {
                             localName = StringHelper.L(localName, localName.IndexOf(':') + 1);
                         }
@@ -155,8 +155,7 @@ internal class RssDataQuery
         {
             paths = ExpandStep(paths, steps[step]);
         }
-        ObjectList result = paths;
-        return result;
+        return paths;
     }
     /// <summary>
     /// Lists indexed paths of the children under every expansion of the path. An empty name selects
@@ -164,7 +163,7 @@ internal class RssDataQuery
     /// </summary>
     public ObjectList SelectPaths(String path, String name)
     {
-        JsonObjectMap counters = new JsonObjectMap();
+        ObjectMap counters = new ObjectMap();
         ObjectList result = new ObjectList();
         String current = path;
         int position;
@@ -197,14 +196,14 @@ internal class RssDataQuery
             {
                 String nodeUri = GetNodeUri(child);
                 String nodePrefix = GetNodePrefix(child);
-                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
+                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
                 {
                     ApplySetting("CustomNamespace=" + nodeUri + ":" + namespaceBase + nodeUri);
                 }
                 String localName = GetNodeLocalName(child);
                 // A name that does not match is skipped before counting, so indexes stay
                 // contiguous among matching siblings.
-                if (!ErrorContext.fY(name) && !StringHelper.K(name, localName))
+                if (!Util.fY(name) && !StringHelper.K(name, localName))
                 {
                     continue;
                 }
@@ -262,8 +261,7 @@ internal class RssDataQuery
                 indexed = true;
             }
         }
-        bool result = indexed;
-        return result;
+        return indexed;
     }
     /// <summary>
     /// Builds one record per expanded path: configured attributes first, then default output, then
@@ -279,7 +277,7 @@ internal class RssDataQuery
             for (int index = 0 ; index < paths.R(); index++)
             {
                 String current = (String)paths.I(index);
-                JsonObjectMap record = new JsonObjectMap();
+                ObjectMap record = new ObjectMap();
                 if (attributePaths != null)
                 {
                     for (int attribute = 0 ; attribute < attributePaths.Length; attribute++)
@@ -355,7 +353,7 @@ internal class RssDataQuery
                     else
                     {
                         // A leaf record with no children stores its own text under its own name.
-                        if (!ErrorContext.fY(GetCurrentText()))
+                        if (!Util.fY(GetCurrentText()))
                         {
                             record.p(GetCurrentContent(), GetCurrentText());
                         }
@@ -373,33 +371,31 @@ internal class RssDataQuery
         catch (System.Exception)
         {
         }
-        ObjectList result = records;
-        return result;
+        return records;
     }
     /// <summary>
     /// Maps each attribute name to its value at the given path; a later attribute with the same
     /// name overwrites an earlier one.
     /// </summary>
-    public JsonObjectMap ReadAttributes(String path)
+    public ObjectMap ReadAttributes(String path)
     {
-        JsonObjectMap attributes = new JsonObjectMap();
+        ObjectMap attributes = new ObjectMap();
         SetCurrentPath(path);
         int count = this.GetNodeCount();
         for (int index = 0 ; index < count; index++)
         {
             attributes.p(GetNodeName(index), GetNodeContent(index));
         }
-        JsonObjectMap result = attributes;
-        return result;
+        return attributes;
     }
     /// <summary>
     /// Walks descendants recursively, joining parent names with "_", so "author" holding "name"
     /// gives the key "author_name" before mapping.
     /// </summary>
-    private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, JsonObjectMap record)
+    private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, ObjectMap record)
     {
         String prefix = "";
-        if (!ErrorContext.fY(parentName))
+        if (!Util.fY(parentName))
         {
             prefix = parentName + "_";
         }
@@ -448,7 +444,7 @@ internal class RssDataQuery
     /// expression without "/" reads attributes of the current node; otherwise it is resolved
     /// relative to the path and may name a child element or end in an attribute.
     /// </summary>
-    private bool CollectAttribute(String path, String expression, bool raw, int position, JsonObjectMap record)
+    private bool CollectAttribute(String path, String expression, bool raw, int position, ObjectMap record)
     {
         ObjectList matches = null;
         String relativePath = expression;
@@ -467,7 +463,7 @@ internal class RssDataQuery
         {
             int at = expression.IndexOf('@');
             expression = StringHelper.L(expression, at + 1);
-            String[] parts = ErrorContext.KK(expression, ':');
+            String[] parts = Util.KK(expression, ':');
             if (parts.Length > 1)
             {
                 namespacePrefix = parts[0];
@@ -497,7 +493,7 @@ internal class RssDataQuery
                     if (!raw && Source != null)
                     {
                         attributeName = MapAttributeName(Source, attributeName);
-                        if (!ErrorContext.fY(Source.aS("attrname", position)))
+                        if (!Util.fY(Source.aS("attrname", position)))
                         {
                             attributeName = Source.aS("attrname", position);
                         }
@@ -508,7 +504,7 @@ internal class RssDataQuery
                     }
                     if (raw)
                     {
-                        attributeName = ErrorContext.fl(attributeName);
+                        attributeName = Util.fl(attributeName);
                         // Raw values are stored as name="value" text.
                         value = attributeName + "=\"" + value + "\"";
                     }
@@ -552,7 +548,7 @@ internal class RssDataQuery
                 // The attribute step is removed so that only the element part of the expression is
                 // expanded.
                 relativePath = StringHelper.Substring(relativePath, 0, relativePath.LastIndexOf('/'));
-                String[] parts = ErrorContext.KK(attributeName, ':');
+                String[] parts = Util.KK(attributeName, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -592,7 +588,7 @@ internal class RssDataQuery
                     renamed = true;
                 }
                 String configuredName = Source.aS("attrname", position);
-                if (!ErrorContext.fY(configuredName))
+                if (!Util.fY(configuredName))
                 {
                     mappedName = configuredName;
                     renamed = true;
@@ -613,7 +609,7 @@ internal class RssDataQuery
                             found = true;
                             if (raw)
                             {
-                                attributeName = ErrorContext.fl(attributeName);
+                                attributeName = Util.fl(attributeName);
                                 value = attributeName + "=\"" + value + "\"";
                             }
                             break;
@@ -633,7 +629,7 @@ internal class RssDataQuery
                     }
                 }
                 // Without a rename the key is the expression minus its leading "@" or "/" marker.
-                key = ErrorContext.fl(TrimLeadingMarker(expression));
+                key = Util.fl(TrimLeadingMarker(expression));
                 if (renamed)
                 {
                     key = mappedName;
@@ -661,8 +657,7 @@ internal class RssDataQuery
                 }
             }
         }
-        bool result = found;
-        return result;
+        return found;
     }
     public int CountPaths(String path)
     {
@@ -675,7 +670,7 @@ internal class RssDataQuery
     /// </summary>
     public void ApplySetting(String setting)
     {
-        String[] pair = ErrorContext.KK(setting, '=');
+        String[] pair = Util.KK(setting, '=');
         if (pair.Length != 2)
         {
             // Text with no "=" or more than one yields a pair count other than 2 and is rejected.
@@ -748,7 +743,7 @@ internal class RssDataQuery
             ObjectList records = ReadRecords(basePath);
             for (int index = 0 ; index < records.R(); index++)
             {
-                JsonObjectMap record = (JsonObjectMap)records.s(index);
+                ObjectMap record = (ObjectMap)records.s(index);
                 // A repeated filter attribute holds a list, and a list never equals the expected
                 // string.
                 if (record.ContainsKey(name) && record.O(name).Equals((Object)expected))
@@ -759,9 +754,9 @@ internal class RssDataQuery
         }
         else
         {
-            if (!ErrorContext.fY(attribute))
+            if (!Util.fY(attribute))
             {
-                String[] parts = ErrorContext.KK(attribute, ':');
+                String[] parts = Util.KK(attribute, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -783,7 +778,7 @@ internal class RssDataQuery
                 return value;
             }
             SetCurrentPath(path);
-            if (ErrorContext.fY(attribute))
+            if (Util.fY(attribute))
             {
                 value = GetCurrentText();
             }
@@ -801,12 +796,12 @@ internal class RssDataQuery
         }
         for (int count = matches.R(), index = 0 ; index < count; index++)
         {
-            JsonObjectMap record = (JsonObjectMap)matches.s(index);
-            JsonEnumerator keys = record.F();
+            ObjectMap record = (ObjectMap)matches.s(index);
+            KeyEnumerator keys = record.F();
             while (keys.HS())
             {
                 String key = (String)keys.HQ();
-                if (!ErrorContext.fY(attribute))
+                if (!Util.fY(attribute))
                 {
                     if (key.Equals(attribute) || key.Equals(TrimLeadingMarker(attribute)))
                     {
@@ -835,10 +830,10 @@ internal class RssDataQuery
             return name;
         }
         String mapped = "";
-        String[] segments = ErrorContext.KK(name, '_');
+        String[] segments = Util.KK(name, '_');
         for (int segment = 0; segment < segments.Length; segment++)
         {
-            String[] parts = ErrorContext.KK(segments[segment], ':');
+            String[] parts = Util.KK(segments[segment], ':');
             if (segment > 0)
             {
                 mapped += "_";
@@ -847,8 +842,8 @@ internal class RssDataQuery
         }
         String[] patterns = new String[1];
         patterns[0] = "map:*";
-        JsonObjectMap mappings = LoadNamespaceValues(context, patterns);
-        JsonEnumerator keys = mappings.F();
+        ObjectMap mappings = LoadNamespaceValues(context, patterns);
+        KeyEnumerator keys = mappings.F();
         while (keys.HS())
         {
             String key = (String)keys.HQ();
@@ -866,9 +861,9 @@ internal class RssDataQuery
     /// Collects every setting name matching each pattern together with its value; later duplicates
     /// overwrite earlier ones.
     /// </summary>
-    public static JsonObjectMap LoadNamespaceValues(IRequestContext context, String[] patterns)
+    public static ObjectMap LoadNamespaceValues(IRequestContext context, String[] patterns)
     {
-        JsonObjectMap values = new JsonObjectMap();
+        ObjectMap values = new ObjectMap();
         for (int pattern = 0 ; pattern < patterns.Length; pattern++)
         {
             String[] names = context.lG().HM(patterns[pattern]);
@@ -879,8 +874,7 @@ internal class RssDataQuery
                 values.p(name, value);
             }
         }
-        JsonObjectMap result = values;
-        return result;
+        return values;
     }
     /// <summary>
     /// Writes matched values to the request outputs under "name#"; does nothing when attrName is
@@ -897,7 +891,7 @@ internal class RssDataQuery
         {
             return;
         }
-        if (!ErrorContext.fY(attribute))
+        if (!Util.fY(attribute))
         {
             attributePaths = new String[1];
             if (!attribute.StartsWith("@"))
@@ -924,7 +918,7 @@ internal class RssDataQuery
                 ObjectList records = ReadRecords(basePath);
                 for (int index = 0 ; index < records.R(); index++)
                 {
-                    JsonObjectMap record = (JsonObjectMap)records.s(index);
+                    ObjectMap record = (ObjectMap)records.s(index);
                     if (record.ContainsKey(filterName))
                     {
                         bool matched = false;
@@ -943,7 +937,7 @@ internal class RssDataQuery
                         }
                         if (matched)
                         {
-                            if (ErrorContext.fY(attribute))
+                            if (Util.fY(attribute))
                             {
                                 // The record's source path, stored under "rss:title", locates its
                                 // node.
@@ -980,7 +974,7 @@ internal class RssDataQuery
                 for (int index = 0 ; index < matches.R(); index++)
                 {
                     SetCurrentPath((String)matches.I(index));
-                    if (ErrorContext.fY(attribute))
+                    if (Util.fY(attribute))
                     {
                         Source.ar(name + "#", GetCurrentText());
                     }
@@ -1079,7 +1073,7 @@ internal class RssDataQuery
     }
     public virtual bool HasXPath(String path)
     {
-        bool result = ErrorContext.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
+        bool result = Util.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
         return result;
     }
     public virtual String GetCurrentName()

@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	internal abstract class SchemaListOperation :SheetsConnection,IApiMethod,IDescribed,IRowSource{
 		protected internal IList<TableDescriptor> schemaList=new ExpressionList<TableDescriptor>();
 		public abstract void BuildRequest();
-		public abstract void ProcessRow(JsonWriter row);
+		public abstract void ProcessRow(Item row);
 		public override void Process(IRequestContext context) {
 			Configure6(context);
 			Send();
@@ -39,7 +39,7 @@ namespace GoogleSheets {
 					P.ar("SchemaName",schema.SchemaName());
 					P.ar("TableName",schema.TableName());
 					P.ar("Description",schema.Description());
-					JsonEnumerator keys=schema.Properties().F();
+					KeyEnumerator keys=schema.Properties().F();
 					while(keys.HS()) {
 						string key=(string)keys.HQ();
 						P.ar(key,(string)schema.Properties().O(key));

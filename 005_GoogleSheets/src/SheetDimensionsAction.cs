@@ -25,7 +25,7 @@ namespace GoogleSheets {
             json.h("/json/requests[0]/updateSheetProperties/fields", "gridProperties.columnCount,gridProperties.rowCount", CategoryCatalog<CategoryKind>.G);
             // With ROWS orientation the counts are used as given; any other value swaps them, so
             // rows and columns trade places.
-            if (ErrorContext.YP(sOrientation, "ROWS")) {
+            if (Util.YP(sOrientation, "ROWS")) {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/columnCount", sColumnCount);
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sRowCount);
             } else {
@@ -33,8 +33,8 @@ namespace GoogleSheets {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sColumnCount);
             }
 
-            JsonWriter ojDCxt = olEContext.lo();
-            ErrorContext.az(olEContext.lG(), ojDCxt, false);
+            Item ojDCxt = olEContext.lo();
+            Util.az(olEContext.lG(), ojDCxt, false);
             ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
             ojDCxt.YT("postdata", json.ToString());
             ojDCxt.YT("requesttype", "post");
@@ -46,9 +46,9 @@ namespace GoogleSheets {
         /// Lets another action start a resize by copying its connection settings into a new context
         /// and filling in the four inputs. Orientation is not set, so the swapped branch applies.
         /// </summary>
-        public static void Dispatch(IRequestContext ctx, JsonWriter ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
-            JsonWriter o = ctx.lo();
-            ErrorContext.az(ojDcxt, o, false);
+        public static void Dispatch(IRequestContext ctx, Item ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
+            Item o = ctx.lo();
+            Util.az(ojDcxt, o, false);
             o.YT("SpreadSheetId", spreadsheetID);
             o.YT("SheetId", sheetId);
             o.YT("ColumnCount", columnCount);

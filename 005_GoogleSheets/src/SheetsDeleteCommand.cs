@@ -16,7 +16,7 @@ namespace GoogleSheets
     protected internal ResultInfoReader DataClient;
     protected internal string TargetTableName;
 
-    protected internal StringList2<JsonWriter> ResultRows = new StringList2<JsonWriter>();
+    protected internal GrowableList<Item> ResultRows = new GrowableList<Item>();
     protected internal EvdeFen.Sql.ColumnInfo[] Columns = null;
 
     protected internal bool ReportSingleRow = false;
@@ -51,11 +51,11 @@ namespace GoogleSheets
         TargetTableName = l.GetDelete().GetSelect().GetTableName();
         DataClient = ((OperationContext)this).u.v(); //Connection metadata object.
 
-        JsonWriter[] rows;
+        Item[] rows;
         try
         {
           // An empty target table name gives null rows instead of a lookup.
-          rows = ErrorContext.fY(TargetTableName) ? null : DataClient.p(TargetTableName); //To get all of the column (meta) info associated with the table.
+          rows = Util.fY(TargetTableName) ? null : DataClient.p(TargetTableName); //To get all of the column (meta) info associated with the table.
         }
         catch (System.Exception ex)
         {
@@ -105,12 +105,12 @@ namespace GoogleSheets
       }
     }
 
-    public virtual void DeleteRows(JsonWriter[] rows)
+    public virtual void DeleteRows(Item[] rows)
     {
       throw new ApiException("Generic Delete", "You must override this method.");
     }
 
-    public virtual void DeleteRow(JsonWriter row)
+    public virtual void DeleteRow(Item row)
     {
       throw new ApiException("Generic Delete", "You must override this method.");
     }
@@ -119,7 +119,7 @@ namespace GoogleSheets
     /// Rows are deleted only once the sub-SELECT path has set DataClient; otherwise they are
     /// skipped.
     /// </summary>
-    public virtual void HandleRow(JsonWriter row)
+    public virtual void HandleRow(Item row)
     {
       bool check = DataClient == null;
 
@@ -133,7 +133,7 @@ namespace GoogleSheets
       }
     }
 
-    public virtual void SkipRow(JsonWriter row)
+    public virtual void SkipRow(Item row)
     {
       P.le();
     }
@@ -141,8 +141,7 @@ namespace GoogleSheets
     //Serializer layer
     public string GetPageToken()
     {
-      string token = null;
-      return token;
+      return null;
     }
     #endregion //Methods
   }

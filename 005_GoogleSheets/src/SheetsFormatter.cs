@@ -14,7 +14,7 @@ namespace GoogleSheets {
         public static string BuildRangeA1(string orientation, Int32 start, Int32 end) {
             string sc = "";
             start++;
-            bool bcR = ErrorContext.YP(orientation, "rows");
+            bool bcR = Util.YP(orientation, "rows");
             sc = sc + (bcR ? "A" + start : ToColumnLetters(start - 1) + "1") + ":";
             if (end > 0) {
               sc = sc + (bcR ? "" + end : ToColumnLetters(end - 1));
@@ -43,12 +43,12 @@ namespace GoogleSheets {
         /// Returns nothing for an empty value, so optional fields drop out of the JSON; every pair
         /// ends with a trailing comma.
         /// </summary>
-        public static DescriptionBuilder BuildJsonPair(string name, string value, bool quote) {
-            DescriptionBuilder sb = new DescriptionBuilder();
-            if (!ErrorContext.fY(value)) {
-                sb.bH(ErrorContext.Yz(name, true));
+        public static TextBuilder BuildJsonPair(string name, string value, bool quote) {
+            TextBuilder sb = new TextBuilder();
+            if (!Util.fY(value)) {
+                sb.bH(Util.Yz(name, true));
                 sb.bH(":");
-                sb.bH(ErrorContext.Yz(value, quote));
+                sb.bH(Util.Yz(value, quote));
                 sb.bH(",");
             }
             return sb;

@@ -16,7 +16,7 @@ namespace GoogleSheets
     protected internal EvdeFen.Sql.SqlStatement Statement;
     protected internal EvdeFen.Sql.StatementType Kind;
 
-    protected internal TableInfo2 Schema; //Columns associated with the file that we are working with directly.
+    protected internal ColumnSet Schema; //Columns associated with the file that we are working with directly.
     protected internal string TableName;
     protected internal string Query;
     protected internal string Alias;
@@ -221,8 +221,7 @@ namespace GoogleSheets
     /// </summary>
     public virtual bool VisitColumn(EvdeFen.Sql.SqlColumn column)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     /// <summary>
@@ -319,10 +318,9 @@ namespace GoogleSheets
     }
 
     //Special Circumstances
-    public virtual bool TryCustomOperator(EvdeFen.Sql.SqlCriteria criteria, ComparisonOperand left, ComparisonOperand right, TableInfo2 schema, EvdeFen.Sql.ComparisonType comparison, string infoKey, string customOperator)
+    public virtual bool TryCustomOperator(EvdeFen.Sql.SqlCriteria criteria, ComparisonOperand left, ComparisonOperand right, ColumnSet schema, EvdeFen.Sql.ComparisonType comparison, string infoKey, string customOperator)
     {
-      bool supported = false;
-      return supported;
+      return false;
     }
 
     public virtual bool TryAddFilter(EvdeFen.Sql.ComparisonType comparison, ComparisonOperand left, ComparisonOperand right, bool negated)
@@ -330,7 +328,7 @@ namespace GoogleSheets
       bool added = true;
 
       //Filterable set- lets see whether we can translate this or not.
-      bool filterable = ErrorContext.Ys(left.F.GetExtraInfo("other:filterable"), false) && SqlApiHelpers.ContainsComparison(left.F.GetExtraInfo("other:supportedoperators"), comparison);
+      bool filterable = Util.Ys(left.F.GetExtraInfo("other:filterable"), false) && SqlApiHelpers.ContainsComparison(left.F.GetExtraInfo("other:supportedoperators"), comparison);
 
       if (!filterable || negated)
       {
@@ -372,7 +370,7 @@ namespace GoogleSheets
       SqlApiHelpers.ApplyColumnInfo((EvdeFen.Sql.SqlGeneralColumn)(parameters.Get(0)), column, this.Schema, "other:filtername");
       SqlApiHelpers.ApplyValueFilter((EvdeFen.Sql.SqlValueExpression)(parameters.Get(1)), value);
 
-      bool expected = ErrorContext.Ys((string)((EvdeFen.Sql.SqlValueExpression)(criteria.GetRight())).GetParameterValue(), true);
+      bool expected = Util.Ys((string)((EvdeFen.Sql.SqlValueExpression)(criteria.GetRight())).GetParameterValue(), true);
 
       // A CONTAINS compared to false is treated as negated. When no value is given, it defaults to
       // true.
@@ -383,20 +381,17 @@ namespace GoogleSheets
 
     public virtual bool VisitOrder(EvdeFen.Sql.SqlOrderSpec order)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public virtual bool VisitLimit(EvdeFen.Sql.SqlExpression limit)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public virtual bool VisitOffset(EvdeFen.Sql.SqlExpression offset)
     {
-      bool supported = true;
-      return supported;
+      return true;
     }
 
     public void SetStatement(EvdeFen.Sql.SqlStatement statement)
@@ -404,7 +399,7 @@ namespace GoogleSheets
       Statement = statement;
     }
 
-    public void SetSchema(TableInfo2 schema)
+    public void SetSchema(ColumnSet schema)
     {
       Schema = schema;
     }
@@ -431,8 +426,7 @@ namespace GoogleSheets
 
     public KeyIndexMap<string, FilterEntry> GetConditions()
     {
-      KeyIndexMap<string, FilterEntry> conditions = Conditions;
-      return conditions;
+      return Conditions;
     }
 
     public ExpressionList<ExpressionEntry> GetUnsupportedConditions()
@@ -447,7 +441,7 @@ namespace GoogleSheets
     /// </summary>
     public virtual string BuildWhereClause(ExpressionList<FilterEntry> entries)
     {
-      DescriptionBuilder builder = new DescriptionBuilder();
+      TextBuilder builder = new TextBuilder();
 
       int count = entries.GetCount();
 
@@ -461,7 +455,7 @@ namespace GoogleSheets
       int index;
       for (index = 0; index < count; index++)
       {
-        string pair = entries.ItemAt(index).GetKey() + "=" + ErrorContext.fV(entries.ItemAt(index).GetValue());
+        string pair = entries.ItemAt(index).GetKey() + "=" + Util.fV(entries.ItemAt(index).GetValue());
         builder.bH(index == (count - 1) ? pair : pair + "&");
       }
 

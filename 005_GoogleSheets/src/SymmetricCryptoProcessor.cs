@@ -30,31 +30,31 @@ namespace GoogleSheets
 		private bool reserved;
 
 		private int ivLength;
-		protected internal FacebookUrlEncoder Iv = new FacebookUrlEncoder();
-		protected internal FacebookUrlEncoder activeIv = new FacebookUrlEncoder();
-		private FacebookUrlEncoder key = new FacebookUrlEncoder();
-		private FacebookUrlEncoder inputData = new FacebookUrlEncoder();
-		private FacebookUrlEncoder outputData = new FacebookUrlEncoder();
-		private FacebookUrlEncoder inputFile = new FacebookUrlEncoder();
-		private FacebookUrlEncoder outputFile = new FacebookUrlEncoder();
-		private FacebookUrlEncoder keyPassword = new FacebookUrlEncoder();
+		protected internal StringHolder Iv = new StringHolder();
+		protected internal StringHolder activeIv = new StringHolder();
+		private StringHolder key = new StringHolder();
+		private StringHolder inputData = new StringHolder();
+		private StringHolder outputData = new StringHolder();
+		private StringHolder inputFile = new StringHolder();
+		private StringHolder outputFile = new StringHolder();
+		private StringHolder keyPassword = new StringHolder();
 		private IStream inputStream = null;
 		private IStream outputStream = null;
 		private ByteBuffer outputBuffer = new ByteBuffer();
 		private ByteBuffer pendingBuffer = new ByteBuffer();
 		private int variant = 0;
-		private FacebookUrlEncoder additionalAuthDataBytes = new FacebookUrlEncoder();
-		private FacebookUrlEncoder authTagBytes = new FacebookUrlEncoder();
-		private FacebookUrlEncoder additionalAuthDataHex = new FacebookUrlEncoder();
-		private FacebookUrlEncoder authTagHex = new FacebookUrlEncoder();
-		private FacebookUrlEncoder lastKey = new FacebookUrlEncoder();
+		private StringHolder additionalAuthDataBytes = new StringHolder();
+		private StringHolder authTagBytes = new StringHolder();
+		private StringHolder additionalAuthDataHex = new StringHolder();
+		private StringHolder authTagHex = new StringHolder();
+		private StringHolder lastKey = new StringHolder();
 		private IProgressListener listener = null;
 		private bool closeInput = false;
 		private bool closeOutput = false;
 		private bool closeInputAfter = true;
 		private bool closeOutputAfter = true;
-		private FacebookUrlEncoder keyPasswordAlgorithm = new FacebookUrlEncoder();
-		private FacebookUrlEncoder keyPasswordSalt = new FacebookUrlEncoder();
+		private StringHolder keyPasswordAlgorithm = new StringHolder();
+		private StringHolder keyPasswordSalt = new StringHolder();
 		public SymmetricCryptoProcessor(object progressListener, object owner, int algorithm) : base(owner)
 		{
 			bool flag = !(progressListener is IProgressListener);
@@ -87,8 +87,7 @@ namespace GoogleSheets
 		}
 		public int GetCipherMode()
 		{
-			int mode = cipherMode;
-			return mode;
+			return cipherMode;
 		}
 		public void SetCipherMode(int value)
 		{
@@ -96,8 +95,7 @@ namespace GoogleSheets
 		}
 		public int GetPaddingMode()
 		{
-			int mode = paddingMode;
-			return mode;
+			return paddingMode;
 		}
 		public void SetPaddingMode(int value)
 		{
@@ -133,7 +131,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(108, "Key size is not valid for this algorithm.");
+				throw new ComponentException(108, "Key size is not valid for this algorithm.");
 			}
 		}
 		public void SetKeySizeChecked(int value)
@@ -144,7 +142,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(108, "Key size is not valid for this algorithm.");
+				throw new ComponentException(108, "Key size is not valid for this algorithm.");
 			}
 		}
 		public void SetInputData(byte[] value)
@@ -173,8 +171,7 @@ namespace GoogleSheets
 		}
 		public int GetAlgorithmId()
 		{
-			int id = algorithmId;
-			return id;
+			return algorithmId;
 		}
 		public void SetOverwrite(bool value)
 		{
@@ -182,8 +179,7 @@ namespace GoogleSheets
 		}
 		public bool GetIncludeIv()
 		{
-			bool result = includeIv;
-			return result;
+			return includeIv;
 		}
 		public void SetIncludeIv(bool value)
 		{
@@ -191,8 +187,7 @@ namespace GoogleSheets
 		}
 		public bool GetIncludeAuthTag()
 		{
-			bool result = includeAuthTag;
-			return result;
+			return includeAuthTag;
 		}
 		public void SetIncludeAuthTag(bool value)
 		{
@@ -231,13 +226,12 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(101, ex.Message);
+				throw new ComponentException(101, ex.Message);
 			}
 		}
 		public int GetVariant()
 		{
-			int result = variant;
-			return result;
+			return variant;
 		}
 		public void SetTeaRounds(int value)
 		{
@@ -262,8 +256,7 @@ namespace GoogleSheets
 		}
 		public long GetInitialCounter()
 		{
-			long result = initialCounter;
-			return result;
+			return initialCounter;
 		}
 		public void SetKeyPasswordAlgorithm(string value)
 		{
@@ -631,7 +624,7 @@ namespace GoogleSheets
 					}
 					else
 					{
-						throw new ApiException2(101, "Unsupported algorithm");
+						throw new ComponentException(101, "Unsupported algorithm");
 					}
 					break;
 				}
@@ -639,12 +632,12 @@ namespace GoogleSheets
 					Algorithm = AlgorithmHelper.O("Rijndael");
 					break;
 				default:
-					throw new ApiException2(101, "Unsupported algorithm");
+					throw new ComponentException(101, "Unsupported algorithm");
 				}
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(101, ex.Message);
+				throw new ComponentException(101, ex.Message);
 			}
 		}
 		protected internal virtual void ApplyVariantOptions(bool encrypting)
@@ -658,7 +651,7 @@ namespace GoogleSheets
 					flag = (GetBlockSize() <= 2048 || (GetPaddingMode() != 0 && GetPaddingMode() != 3 && !(GetPaddingMode() == 4)));
 					if (!flag)
 					{
-						throw new ApiException2(119, "Invalid PaddingMode.");
+						throw new ComponentException(119, "Invalid PaddingMode.");
 					}
 				}
 				SetTeaRounds(teaRounds);
@@ -676,7 +669,7 @@ namespace GoogleSheets
 			bool flag = outputStream != null || outputFile.s() <= 0 || overwrite || !BufferUtil.O(outputFile.W());
 			if (!flag)
 			{
-				throw new ApiException2(111, "OutputFile already exists and Overwrite is False.");
+				throw new ComponentException(111, "OutputFile already exists and Overwrite is False.");
 			}
 			closeInput = (closeOutput = false);
 			fromFile = false;
@@ -694,7 +687,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ApiException2(305, "An I/O exception has occurred: " + ApiException2.A(ex));
+						throw new ComponentException(305, "An I/O exception has occurred: " + ComponentException.A(ex));
 					}
 				}
 				else
@@ -735,7 +728,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ApiException2(306, "An I/O exception has occurred: " + ApiException2.A(ex));
+						throw new ComponentException(306, "An I/O exception has occurred: " + ComponentException.A(ex));
 					}
 				}
 				else
@@ -774,7 +767,7 @@ namespace GoogleSheets
 			}
 			catch (IOException)
 			{
-				throw new ApiException2(304, "Error writing data.");
+				throw new ComponentException(304, "Error writing data.");
 			}
 		}
 		private void PrepareTransform(bool encrypting)
@@ -841,7 +834,7 @@ namespace GoogleSheets
 					byte[] derivedKey = new byte[keyLength];
 					byte[] derivedIv = new byte[ivSize];
 					ValidateKeyPasswordAlgorithm();
-					FacebookUrlEncoder algorithmName = new FacebookUrlEncoder();
+					StringHolder algorithmName = new StringHolder();
 					algorithmName.K(keyPasswordAlgorithm.W());
 					algorithmName.F("-", "");
 					algorithmName.F("_", "");
@@ -863,7 +856,7 @@ namespace GoogleSheets
 						}
 					}
 
-					FacebookUrlEncoder salt = new FacebookUrlEncoder();
+					StringHolder salt = new StringHolder();
 					flag = keyPasswordSalt.s() < 2 || !BufferUtil.C(keyPasswordSalt.Nq(0)) || !BufferUtil.C(keyPasswordSalt.Nq(1));
 					if (!flag)
 					{
@@ -887,13 +880,13 @@ namespace GoogleSheets
 				flag = gcm && encrypting && activeIv.g(Iv.I(), Iv.s()) && lastKey.g(key.I(), key.s());
 				if (flag)
 				{
-					throw new ApiException2(129, "Cannot reuse IV for AES GCM encryption.");
+					throw new ComponentException(129, "Cannot reuse IV for AES GCM encryption.");
 				}
 
 				flag = key.s() > 0;
 				if (!flag)
 				{
-					throw new ApiException2(102, "No Key specified.");
+					throw new ComponentException(102, "No Key specified.");
 				}
 				AlgorithmHelper.y(Algorithm, key.I());
 				activeIv.Nh(Iv);
@@ -906,7 +899,7 @@ namespace GoogleSheets
 						flag = encrypting;
 						if (!flag)
 						{
-							throw new ApiException2(103, "IV must be specified.");
+							throw new ComponentException(103, "IV must be specified.");
 						}
 
 						BufferUtil.B(activeIv, ivSize);
@@ -923,7 +916,7 @@ namespace GoogleSheets
 						flag = ((IAeadCipher)Algorithm).g(activeIv.I());
 						if (!flag)
 						{
-							throw new ApiException2(123, "Specified IV is not a valid size for this algorithm.");
+							throw new ComponentException(123, "Specified IV is not a valid size for this algorithm.");
 						}
 					}
 					else
@@ -942,7 +935,7 @@ namespace GoogleSheets
 						flag = BufferUtil.d(additionalAuthDataHex.W());
 						if (!flag)
 						{
-							throw new ApiException2(127, "AdditionalAuthData must be hex encoded.");
+							throw new ComponentException(127, "AdditionalAuthData must be hex encoded.");
 						}
 
 						additionalAuthDataBytes.p();
@@ -967,7 +960,7 @@ namespace GoogleSheets
 							flag = includeAuthTag;
 							if (!flag)
 							{
-								throw new ApiException2(126, "AuthTag must be specified.");
+								throw new ComponentException(126, "AuthTag must be specified.");
 							}
 
 						}
@@ -979,7 +972,7 @@ namespace GoogleSheets
 							}
 							catch (CryptographicException ex)
 							{
-								throw new ApiException2(125, ApiException2.A(ex));
+								throw new ComponentException(125, ComponentException.A(ex));
 							}
 
 						}
@@ -995,7 +988,7 @@ namespace GoogleSheets
 						}
 						catch (CryptographicException ex)
 						{
-							throw new ApiException2(125, ApiException2.A(ex));
+							throw new ComponentException(125, ComponentException.A(ex));
 						}
 
 					}
@@ -1044,7 +1037,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException ex)
 			{
-				throw new ApiException2(ex);
+				throw new ComponentException(ex);
 			}
 		}
 		private byte[] ProcessBlock(bool encrypting, byte[] data, int length, bool isFinal)
@@ -1157,7 +1150,7 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					throw new ApiException2(0, ApiException2.A(ex));
+					throw new ComponentException(0, ComponentException.A(ex));
 				}
 
 				pendingBuffer.g(count);
@@ -1173,7 +1166,7 @@ namespace GoogleSheets
 					flag = count >= tagBytes;
 					if (!flag)
 					{
-						throw new ApiException2(128, "No AuthTag found!");
+						throw new ComponentException(128, "No AuthTag found!");
 					}
 
 					count -= tagBytes;
@@ -1187,14 +1180,14 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					int code = ApiException2.p(ex);
+					int code = ComponentException.p(ex);
 					flag = !(code == 2001);
 					if (!flag)
 					{
-						throw new ApiException2(128, "Invalid cipher text.");
+						throw new ComponentException(128, "Invalid cipher text.");
 					}
 
-					throw new ApiException2(code, ApiException2.A(ex));
+					throw new ComponentException(code, ComponentException.A(ex));
 				}
 
 				ResetProcessingState();
@@ -1221,7 +1214,7 @@ namespace GoogleSheets
 		{
 			byte[] buffer = new byte[262144];
 			int read = 0;
-			FacebookUrlEncoder encoded = new FacebookUrlEncoder();
+			StringHolder encoded = new StringHolder();
 			OpenStreams();
 			try
 			{
@@ -1265,7 +1258,7 @@ namespace GoogleSheets
 				flag = (read > 0 || encrypting || state == 3 || algorithmId == 6);
 				if (!flag)
 				{
-					throw new ApiException2(112, "Input cannot be empty.");
+					throw new ComponentException(112, "Input cannot be empty.");
 				}
 
 				buffer = ProcessBlock(encrypting, ApiClientBase.Y, 0, true);
@@ -1284,7 +1277,7 @@ namespace GoogleSheets
 			}
 			catch (IOException ex)
 			{
-				throw new ApiException2(104, "An I/O exception has occurred: " + ApiException2.A(ex));
+				throw new ComponentException(104, "An I/O exception has occurred: " + ComponentException.A(ex));
 			}
 			finally
 			{
@@ -1364,13 +1357,13 @@ namespace GoogleSheets
 			case 6:
 				return;
 			default:
-				throw new ApiException2(101, "Invalid CipherMode.");
+				throw new ComponentException(101, "Invalid CipherMode.");
 			}
 			AlgorithmHelper.F(Algorithm, cipher);
 		}
 		private void ValidateKeyPasswordAlgorithm()
 		{
-			FacebookUrlEncoder name = new FacebookUrlEncoder();
+			StringHolder name = new StringHolder();
 			name.K(keyPasswordAlgorithm.W());
 			name.m();
 			bool flag = name.z("hmac") != 0 || (name.z("ripemd160") < 0 && name.z("sha1") < 0 && name.z("md5") < 0 && name.z("sha224") < 0 && name.z("sha256") < 0 && name.z("sha384") < 0 && name.z("sha512") < 0);
@@ -1379,7 +1372,7 @@ namespace GoogleSheets
 				flag = (name.d("sha1") || name.d("md5") || name.d("md2"));
 				if (!flag)
 				{
-					throw new ApiException2(101, "Invalid KeyPasswordAlgorithm.");
+					throw new ComponentException(101, "Invalid KeyPasswordAlgorithm.");
 				}
 
 			}
@@ -1463,7 +1456,7 @@ namespace GoogleSheets
 			}
 			catch (CryptographicException)
 			{
-				throw new ApiException2(107, "Block size is not valid for this algorithm.");
+				throw new ComponentException(107, "Block size is not valid for this algorithm.");
 			}
 			int length = GetIvLength(size);
 			Iv.Nm(length);
@@ -1495,13 +1488,13 @@ namespace GoogleSheets
 				flag = GetAlgorithmId() == 0;
 				if (!flag)
 				{
-					throw new ApiException2(501, "This algorithm is not FIPS compliant.");
+					throw new ComponentException(501, "This algorithm is not FIPS compliant.");
 				}
 
 				flag = (GetCipherMode() != 4 && !(GetCipherMode() == 2));
 				if (!flag)
 				{
-					throw new ApiException2(501, "CTS and OFB are not supported in FIPS compliant mode.");
+					throw new ComponentException(501, "CTS and OFB are not supported in FIPS compliant mode.");
 				}
 
 				flag = keyPassword.s() > 0;
@@ -1510,14 +1503,14 @@ namespace GoogleSheets
 					flag = (keyPasswordAlgorithm.R("HMAC-SHA1") || keyPasswordAlgorithm.R("HMAC-SHA256") || keyPasswordAlgorithm.R("HMAC-SHA384") || keyPasswordAlgorithm.R("HMAC-SHA512") || keyPasswordAlgorithm.R("SHA1"));
 					if (!flag)
 					{
-						FacebookUrlEncoder message = new FacebookUrlEncoder();
+						StringHolder message = new StringHolder();
 						message.s("The KeyPasswordAlgorithm %s is not supported in FIPS compliant mode. The supported KeyPasswordAlgorithm are: ", new object[]
 							{
 								keyPasswordAlgorithm.W()
 							});
 						message.j("SHA1, ");
 						message.j("HMAC-SHA1, HMAC-SHA256, HMAC-SHA384, and HMAC-SHA512.");
-						throw new ApiException2(501, message.W());
+						throw new ComponentException(501, message.W());
 					}
 
 				}

@@ -11,9 +11,9 @@ namespace GoogleSheets
             this.tableInfo = SqlApiHelpers.GetColumnSetForConnection((IDataConnection)(ConnectionHandle)a.Hb("connection"), this.tableName);
         }
 
-        public override void ProcessRow(JsonWriter a)
+        public override void ProcessRow(Item a)
         {
-            SqlApiHelpers.MapColumnAliases((JsonObjectMap)(object)a.Ha(), this.tableInfo, "other:internalname");
+            SqlApiHelpers.MapColumnAliases(a.Ha(), this.tableInfo, "other:internalname");
             // After the first row is mapped, HasRows returns false, so only one row is processed.
             this.isWritten = true;
         }
@@ -24,7 +24,7 @@ namespace GoogleSheets
             return flag;
         }
 
-        protected internal TableInfo2 tableInfo;
+        protected internal ColumnSet tableInfo;
 
         protected internal string tableName;
 

@@ -44,7 +44,7 @@ namespace GoogleSheets
 		protected internal void ThrowApiError(System.Exception exception)
         {
             string message;
-            DescriptionBuilder details;
+            TextBuilder details;
             int index;
             string name;
             string value;
@@ -60,11 +60,11 @@ namespace GoogleSheets
                 this.JsonReader.F("CacheContent=true");
                 this.JsonReader.m(message);
                 this.JsonReader.J("/json/error");
-                details = new DescriptionBuilder();
+                details = new TextBuilder();
                 for (index = 0; index < this.JsonReader.k(); index++) {
                   name = this.JsonReader.g(index);
                   value = this.JsonReader.h(index);
-                  if (!ErrorContext.fY(value))
+                  if (!Util.fY(value))
                   {
                     details.bH(" ").bH(name).bH(":").bH(value);
                   }
@@ -84,36 +84,36 @@ namespace GoogleSheets
 		/// Builds the request JSON. A null or empty map gives "{}"; values of any other type write
 		/// only the key and colon, leaving invalid JSON.
 		/// </summary>
-		protected internal string SerializeJson(JsonObjectMap map)
+		protected internal string SerializeJson(ObjectMap map)
         {
-            DescriptionBuilder builder;
-            JsonEnumerator keys;
+            TextBuilder builder;
+            KeyEnumerator keys;
             string key;
             object item;
             string text;
-            JsonObjectMap childMap;
+            ObjectMap childMap;
             ObjectList list;
             int index;
             object element;
             string result;
 
-            builder = new DescriptionBuilder();
+            builder = new TextBuilder();
             builder.bH("{");
             if (map != null && map.A() > 0) {
               keys = map.F();
               while (keys.HS()) {
                 key = (string) keys.HQ();
-                builder.bH(ErrorContext.fk(key)).bH(":");
+                builder.bH(Util.fk(key)).bH(":");
                 item = map.O(key);
                 if (item is string) {
                   text = (string) item;
-                  builder.bH(ErrorContext.fk(text));
+                  builder.bH(Util.fk(text));
                 }
                 else if (item is bool || item is int || item is double) {
                   builder.bH(item);
                 }
-                else if (item is JsonObjectMap) {
-                  childMap = (JsonObjectMap) item;
+                else if (item is ObjectMap) {
+                  childMap = (ObjectMap) item;
                   builder.bH(SerializeJson(childMap));
                 }
                 else if (item is ObjectList) {
@@ -122,13 +122,13 @@ namespace GoogleSheets
                   for (index = 0; index < list.R(); index ++) {
                     element = list.s(index);
                     if (element is string) {
-                      builder.bH(ErrorContext.fk((string) element));
+                      builder.bH(Util.fk((string) element));
                     }
                     else if (element is bool || element is int || element is double) {
                       builder.bH(element);
                     }
-                    else if (element is JsonObjectMap) {
-                      builder.bH(SerializeJson((JsonObjectMap) element));
+                    else if (element is ObjectMap) {
+                      builder.bH(SerializeJson((ObjectMap) element));
                     }
                     // The comma is skipped after the last element, so a list of 3 items gives
                     // "[a,b,c]".

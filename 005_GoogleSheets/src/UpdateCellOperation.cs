@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            if (Util.s()) Util.OU(context, null);
             Config = context;
 
             // The edit url
@@ -28,9 +28,9 @@ namespace GoogleSheets
             // the new cell value
             string value = context.HY("value");
 
-            if (ErrorContext.fY(value))
+            if (Util.fY(value))
             {
-                throw ErrorFactory2.j("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
+                throw ApiErrorFactory.j("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
             }
 
             // access token
@@ -52,26 +52,26 @@ namespace GoogleSheets
             string feedLink = context.HY("feedlink");
 
             // use specified listfeed
-            if (!ErrorContext.fY(cellsFeed))
+            if (!Util.fY(cellsFeed))
             {
                 editUrl = cellsFeed;
             }
-            else if (!ErrorContext.fY(worksheetId))
+            else if (!Util.fY(worksheetId))
             {
                 editUrl = worksheetId.Replace("/worksheets/", "/cells/") + "/private/full";
             }
             else
             {
-                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
+                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
                 {
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     editUrl = LoadWorksheetInfo(context, token);
-                    if (ErrorContext.fY(editUrl))
-                        throw ErrorFactory2.j("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
+                    if (Util.fY(editUrl))
+                        throw ApiErrorFactory.j("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ErrorFactory2.j("UpdateCellException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+                    throw ApiErrorFactory.j("UpdateCellException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
                 }
             }
 
@@ -84,13 +84,13 @@ namespace GoogleSheets
             // Send the request to update the data
             try
             {
-                JsonObjectMap headers = new JsonObjectMap();
+                ObjectMap headers = new ObjectMap();
                 headers.p("If-Match", "*");
                 response = this.SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction, xml, token, editUrl, headers, "3.0");
             }
             catch (ApiException ex)
             {
-                if (!ErrorContext.fY(response))
+                if (!Util.fY(response))
                 {
                     throw new ParameterMissingException(response);
                 }

@@ -14,8 +14,8 @@ namespace GoogleSheets
       int index;
       string propertyName,propertyValue;
       ExtendedPropertyType propertyType;
-      if(ErrorContext.s())
-         ErrorContext.OU(context,null);
+      if(Util.s())
+         Util.OU(context,null);
 
       // parse input
       agt=context;
@@ -26,8 +26,8 @@ namespace GoogleSheets
       // The group is fetched through its edit link first; an empty response is treated as not
       // found.
       string response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,editLink,"3.0");
-      if(ErrorContext.fY(response))
-        throw ErrorFactory2.j("ContactGroupUpdateException","The contact group specified cannot be found.");
+      if(Util.fY(response))
+        throw ApiErrorFactory.j("ContactGroupUpdateException","The contact group specified cannot be found.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);
@@ -37,10 +37,10 @@ namespace GoogleSheets
       ContactGroup group=ParseGroup(context,"/entry");
 
       string etag=context.HY("etag");
-      JsonObjectMap headers=new JsonObjectMap();
+      ObjectMap headers=new ObjectMap();
       // A given etag makes the update fail if the group changed since it was read; without one,
       // "*" matches any version and the update overwrites.
-      if(!ErrorContext.fY(etag))
+      if(!Util.fY(etag))
       {
         headers.p("If-Match",etag);
       }//if
@@ -61,7 +61,7 @@ namespace GoogleSheets
       int valueCount=context.Ha("extendedpropertyvalue");
       int typeCount=context.Ha("extendedpropertytype");
       if(nameCount!=valueCount)
-        throw ErrorFactory2.j("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+        throw ApiErrorFactory.j("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 
       // As in create, names and values must pair by index, and a missing type defaults to
       // KeyValuePair.
@@ -94,7 +94,7 @@ namespace GoogleSheets
 
     public   string DescribeOperation()
     {
-        DescriptionBuilder builder=new DescriptionBuilder();
+        TextBuilder builder=new TextBuilder();
       builder.bH("<mirorel:info desc='Updates a Google contact group.'>");
 
       builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (ErrorContext.s()) ErrorContext.OU(context, null);
+            if (Util.s()) Util.OU(context, null);
             Config = context;
 
             int columnCount = context.Ha("col");
@@ -32,16 +32,16 @@ namespace GoogleSheets
             int maxRow = 0;
             for (int i = 0; i < columnCount; i++)
             {
-                JsonObjectMap cell = new JsonObjectMap();
+                ObjectMap cell = new ObjectMap();
                 cell.p("col", context.aS("col", i));
                 cell.p("row", context.aS("row", i));
-                cell.p("value", ErrorContext.YI(context.aS("value", i), ""));
+                cell.p("value", Util.YI(context.aS("value", i), ""));
                 cells.Add(cell);
 
                 // Work out the maximum row number
-                if (maxRow < ErrorContext.YD(context.aS("row", i), 0))
+                if (maxRow < Util.YD(context.aS("row", i), 0))
                 {
-                    maxRow = ErrorContext.YD(context.aS("row", i), 0);
+                    maxRow = Util.YD(context.aS("row", i), 0);
                 }
             }
 
@@ -67,36 +67,36 @@ namespace GoogleSheets
             string feedLink = context.HY("feedlink");
 
             // use specified listfeed
-            if (!ErrorContext.fY(cellsFeed))
+            if (!Util.fY(cellsFeed))
             {
                 feedUrl = cellsFeed;
             }
-            else if (!ErrorContext.fY(worksheetId))
+            else if (!Util.fY(worksheetId))
             {
                 feedUrl = worksheetId.Replace("/worksheets/", "/cells/") + "/private/full";
             }
             else
             {
-                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
+                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
                 {
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     feedUrl = LoadWorksheetInfo(context, token);
-                    if (ErrorContext.fY(feedUrl))
+                    if (Util.fY(feedUrl))
                         throw new ParameterMissingException("Specified spreadsheet or worksheet was not found. Please check the spreadsheet name and worksheet name, then try this again.");
                 }
                 else
                 {
-                    throw ErrorFactory2.j("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+                    throw ApiErrorFactory.j("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
                 }
             }
 
             // Test if the worksheet needs to be expanded
-            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > ErrorContext.YD(this.RowCount, 0))
+            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > Util.YD(this.RowCount, 0))
             {
                 try
                 {
-                    string worksheetXml = BuildWorksheetXml(sheetName, ErrorContext.fP(maxRow), this.ColumnCount);
-                    JsonObjectMap headers = new JsonObjectMap();
+                    string worksheetXml = BuildWorksheetXml(sheetName, Util.fP(maxRow), this.ColumnCount);
+                    ObjectMap headers = new ObjectMap();
                     headers.p("If-Match", "*");
                     string resizeResponse = this.SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction, worksheetXml, token, EditUrl, headers, "3.0");
                 }
@@ -114,13 +114,13 @@ namespace GoogleSheets
             // Send the request to update the data
             try
             {
-                JsonObjectMap headers = new JsonObjectMap();
+                ObjectMap headers = new ObjectMap();
                 headers.p("If-Match", "*");
                 response = SendRequestWithHeaders(GoogleServiceBase.InsertAction, batchXml, token, feedUrl, headers);
             }
             catch (ApiException ex)
             {
-                if (!ErrorContext.fY(response))
+                if (!Util.fY(response))
                 {
                     throw new ParameterMissingException(response);
                 }

@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (ErrorContext.s())
-            ErrorContext.OU(context, null);
+         if (Util.s())
+            Util.OU(context, null);
          
          agt = context;
          
@@ -23,13 +23,13 @@ namespace GoogleSheets
          String id = context.HY("id");
 
          // Input validation.
-         if (ErrorContext.fY(id))
+         if (Util.fY(id))
             throw new ParameterMissingException("The 'id' parameter must be specified.");
          
          // The path becomes users/@me/lists/{id}, the same path used by get and delete.
          url += id;
          String title = context.HY("title");
-         JsonObjectMap body = new JsonObjectMap();
+         ObjectMap body = new ObjectMap();
          // Only a null title is left out of the body. An empty title string is still sent as
          // "title": "".
          if (title != null) {
@@ -47,7 +47,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.UpdateAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!ErrorContext.fY(response)) {
+            if (!Util.fY(response)) {
                throw new ParameterMissingException(response);
             }
 
@@ -80,7 +80,7 @@ namespace GoogleSheets
 
       public String Describe()
       {
-         DescriptionBuilder builder = new DescriptionBuilder();
+         TextBuilder builder = new TextBuilder();
 
          builder.bH("<mirorel:info desc='Update a task list in a Google account.'>");
          builder.bH(GoogleServiceBase.NamespaceDeclarationXml);

@@ -11,10 +11,10 @@ namespace GoogleSheets
 
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !ErrorContext.s();
+			bool flag = !Util.s();
 			if (!flag)
 			{
-				ErrorContext.OU(context, null);
+				Util.OU(context, null);
 			}
 			agt = context;
 			HttpClientSettings settings = new HttpClientSettings(context.lG());
@@ -28,28 +28,28 @@ namespace GoogleSheets
 				settings.Fn(referer);
 			}
 			//Build the query string for the web service to search.
-			DescriptionBuilder url = new DescriptionBuilder();
+			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + ErrorContext.fV(context.HY("search")));
+			url.bH("v=1.0&q=" + Util.fV(context.HY("search")));
 			// The results size is lowercased and appended without URL encoding.
 			url.bH("&rsz=" + context.HY("results").ToLower());
 			string start = context.HY("start");
-			flag = ErrorContext.fY(start);
+			flag = Util.fY(start);
 			if (!flag)
 			{
-				url.bH("&start=" + ErrorContext.fV(start));
+				url.bH("&start=" + Util.fV(start));
 			}
 			string safeSearch = context.HY("safesearch");
-			flag = ErrorContext.fY(safeSearch);
+			flag = Util.fY(safeSearch);
 			if (!flag)
 			{
 				url.bH("&safe=" + safeSearch.ToLower());
 			}
 			string apiKey = context.HY("apikey");
-			flag = ErrorContext.fY(context.HY("apikey"));
+			flag = Util.fY(context.HY("apikey"));
 			if (!flag)
 			{
-				url.bH("&key=" + ErrorContext.fV(apiKey));
+				url.bH("&key=" + Util.fV(apiKey));
 			}
 			settings.bJ(url.ToString());
 			HttpRequest request = new HttpRequest(settings);
@@ -148,7 +148,7 @@ namespace GoogleSheets
 
 		private string DecodeUnicodeEscapes(string text)
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			//Change all '\' chars to '%'.
 			text = text.Replace('\\', '%');
 			//Go through the characters, decoding all %u sequences.
@@ -215,7 +215,7 @@ namespace GoogleSheets
 
 		public string GetDescription()
 		{
-			DescriptionBuilder builder = new DescriptionBuilder();
+			TextBuilder builder = new TextBuilder();
 			builder.bH("<mirorel:info desc='Search using the Google web search.'>");
 			builder.bH(GoogleServiceBase.NamespaceDeclarationXml);
 			builder.bH(GoogleServiceBase.ProxyAndFirewallInputXml);

@@ -13,7 +13,7 @@ namespace GoogleSheets
 		private bool allowNested;
 
 		private bool hasIndexedPaths;
-		private JsonObjectMap indexedPaths;
+		private ObjectMap indexedPaths;
 
 		/// <summary>use column indexes. </summary>
 		protected internal bool hasIndexedName;
@@ -26,8 +26,8 @@ namespace GoogleSheets
 
 		/// <summary>tracking sequences for rowkeys. </summary>
 		private PathStack sequenceTracker;
-		private KeyIndexMap<string, StringList2<string>> hashSets;
-		private JsonObjectMap pendingKeys;
+		private KeyIndexMap<string, GrowableList<string>> hashSets;
+		private ObjectMap pendingKeys;
 
 		/// <summary>handling continuations, do not reset schemas, cache hashsets. </summary>
 		private bool trackHashSets;
@@ -36,8 +36,8 @@ namespace GoogleSheets
 
 		/// <summary>list of lists when flattening internal lists. </summary>
 		private OpenElement openList;
-		private StringList2<string> attributeNames;
-		private StringList2<string> attributeValues;
+		private GrowableList<string> attributeNames;
+		private GrowableList<string> attributeValues;
 
 		/// <summary>Create an XmlStreamIndexed that will send records to the given <see cref="IRequestContext" /> filter.  </summary>
 		public XmlStreamIndexed(IRequestContext context) : base(context)
@@ -53,7 +53,7 @@ namespace GoogleSheets
 			this.hasBracketSuffix = false;
 
 			this.sequenceTracker = new PathStack();
-			this.hashSets = new KeyIndexMap<string, StringList2<string>>();
+			this.hashSets = new KeyIndexMap<string, GrowableList<string>>();
 
 			this.pendingKeys = null;
 			this.trackHashSets = false;
@@ -61,8 +61,8 @@ namespace GoogleSheets
 			this.nestedListRoots = new KeyIndexMap<string, string>();
 			this.openList = null;
 
-			this.attributeNames = new StringList2<string>();
-			this.attributeValues = new StringList2<string>();
+			this.attributeNames = new GrowableList<string>();
+			this.attributeValues = new GrowableList<string>();
 		}
 
 		public override void ResetValueMap(ExpressionList<string> columns)
@@ -97,15 +97,15 @@ namespace GoogleSheets
 			this.active = value;
 		}
 
-		public override void LoadValueMap(JsonObjectMap map)
+		public override void LoadValueMap(ObjectMap map)
 		{
 			base.LoadValueMap(map);
 			if (this.aqd)
 			{
 				// pendingKeys starts as a copy of every key in N; each is removed as its value is
 				// seen, and tracking stops once none remain.
-				this.pendingKeys = new JsonObjectMap(this.N.A());
-				JsonEnumerator keys = this.N.F();
+				this.pendingKeys = new ObjectMap(this.N.A());
+				KeyEnumerator keys = this.N.F();
 				while (keys.HS())
 				{
 					this.pendingKeys.p(keys.HQ(), "");
@@ -118,7 +118,7 @@ namespace GoogleSheets
 			}
 		}
 
-		public override void IndexPaths(JsonObjectMap map)
+		public override void IndexPaths(ObjectMap map)
 		{
 			// indexedPaths may be null or empty; hasIndexedPaths is the guard every later lookup
 			// relies on.
@@ -126,7 +126,7 @@ namespace GoogleSheets
 			this.hasIndexedPaths = this.indexedPaths != null && this.indexedPaths.A() > 0;
 			if (this.hasIndexedPaths)
 			{
-				JsonEnumerator keys = this.indexedPaths.F();
+				KeyEnumerator keys = this.indexedPaths.F();
 				while (keys.HS())
 				{
 					string path = (string)keys.HQ();
@@ -302,7 +302,7 @@ namespace GoogleSheets
 						}
 						else
 						{
-							StringList2<string> list = new StringList2<string>();
+							GrowableList<string> list = new GrowableList<string>();
 							list.Add(this.sequenceTracker.m());
 							this.hashSets.R(this.sequenceTracker.O(), list);
 						}
@@ -324,7 +324,7 @@ namespace GoogleSheets
 					{
 						if (this.nestedListRoots.ContainsKey(this.openList.y()))
 						{
-							StringList2<string> list = new StringList2<string>();
+							GrowableList<string> list = new GrowableList<string>();
 							list.Add(this.openList.ToString());
 							this.hashSets.R(this.openList.y(), list);
 						}
@@ -381,12 +381,12 @@ namespace GoogleSheets
 		/// <summary>need to write inlining hashsets and handle list of lists </summary>
 		private void WriteHashSets()
 		{
-			JsonEnumerator keys = this.hashSets.n();
+			KeyEnumerator keys = this.hashSets.n();
 			while (keys.HS())
 			{
 				string key = (string)keys.HQ();
-				StringList2<string> values = this.hashSets.m(key);
-				DescriptionBuilder builder = new DescriptionBuilder();
+				GrowableList<string> values = this.hashSets.m(key);
+				TextBuilder builder = new TextBuilder();
 				foreach (string value in values)
 				{
 					builder.bH(value);
@@ -460,8 +460,8 @@ namespace GoogleSheets
 
 					if (!this.openList.y().Equals(childPath) && this.hashSets.ContainsKey(this.openList.y()))
 					{ // finalize
-						StringList2<string> values = this.hashSets.m(this.openList.y());
-						DescriptionBuilder builder = new DescriptionBuilder();
+						GrowableList<string> values = this.hashSets.m(this.openList.y());
+						TextBuilder builder = new TextBuilder();
 						foreach (string value in values)
 						{
 							builder.bH(value);
@@ -599,7 +599,7 @@ namespace GoogleSheets
 								this.j.s(name);
 								if (this.openList != null)
 								{
-									StringList2<string> list = new StringList2<string>();
+									GrowableList<string> list = new GrowableList<string>();
 									list.Add(this.openList.ToString());
 									this.hashSets.R(this.openList.y(), list);
 									this.openList.W();
@@ -676,7 +676,7 @@ namespace GoogleSheets
 		protected internal PathNode currentTree;
 		private bool separateLines;
 		protected internal int batchCount;
-		protected internal DescriptionBuilder textBuffer;
+		protected internal TextBuilder textBuffer;
 
 		private KeyIndexMap<string, string> flattenedValues;
 
@@ -688,7 +688,7 @@ namespace GoogleSheets
 			this.batchLimit = 100;
 			this.maxDepth = 1;
 			this.pathSet = new PathStack();
-			this.textBuffer = new DescriptionBuilder();
+			this.textBuffer = new TextBuilder();
 			this.indexBuffer = new int[64];
 			this.lastIndex = -1;
 			this.separateLines = true;
@@ -725,7 +725,7 @@ namespace GoogleSheets
 		}
 
 		/// <summary>flatten </summary>
-		public override void RejectElementMap(JsonObjectMap map)
+		public override void RejectElementMap(ObjectMap map)
 		{
 			throw new ApiException("XmlStreamFlatten", "ElementMap is not available here.  Please use XmlStream, XmlStreamIndexed or XmlStreamAggregates");
 		}
@@ -826,7 +826,7 @@ namespace GoogleSheets
 				this.batchCount = 0;
 				if (this.currentTree.m())
 				{
-					StringList2<PathNode> trees = this.currentTree.t();
+					GrowableList<PathNode> trees = this.currentTree.t();
 					for (int idx = 0; idx < trees.m(); idx++)
 					{
 						this.FlattenTree(trees.K(idx));
@@ -845,7 +845,7 @@ namespace GoogleSheets
 
 			KeyIndexMap<string, int> indexes = node.K();
 			KeyIndexMap<string, int> counts = new KeyIndexMap<string, int>();
-			KeyIndexMap<string, DescriptionBuilder> buffers = new KeyIndexMap<string, DescriptionBuilder>();
+			KeyIndexMap<string, TextBuilder> buffers = new KeyIndexMap<string, TextBuilder>();
 
 			this.WriteAttributes(node.C(), node.R());
 
@@ -858,7 +858,7 @@ namespace GoogleSheets
 			// each column gets the whole list.
 			if (buffers.B() > 0)
 			{
-				JsonEnumerator keys = buffers.n();
+				KeyEnumerator keys = buffers.n();
 				while (keys.HS())
 				{
 					string key = (string)keys.HQ();
@@ -868,7 +868,7 @@ namespace GoogleSheets
 
 			if (node.m())
 			{
-				StringList2<PathNode> children = node.t();
+				GrowableList<PathNode> children = node.t();
 				for (int idx = 0; idx < children.m(); idx++)
 				{
 					this.FlattenTree(children.K(idx));
@@ -886,13 +886,13 @@ namespace GoogleSheets
 		}
 
 		/// <summary>since our cache was partitioned into siblings and objects. </summary>
-		private void FlattenChild(IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, DescriptionBuilder> buffers, int depth)
+		private void FlattenChild(IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, TextBuilder> buffers, int depth)
 		{
 			this.FlattenPath(element.F(), element, indexes, counts, buffers, depth);
 		}
 
 		/// <summary>method to call whenever we are serializing root or child objects </summary>
-		protected internal virtual void FlattenPath(string path, IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, DescriptionBuilder> buffers, int depth)
+		protected internal virtual void FlattenPath(string path, IElement element, KeyIndexMap<string, int> indexes, KeyIndexMap<string, int> counts, KeyIndexMap<string, TextBuilder> buffers, int depth)
 		{
 			// Paths missing from indexes get kind -1 and match no branch, so they are never
 			// written.
@@ -918,7 +918,7 @@ namespace GoogleSheets
 					this.WriteAttributes(path, element);
 					if (element.K())
 					{
-						StringList2<IElement> children = element.dF();
+						GrowableList<IElement> children = element.dF();
 						foreach (IElement child in children)
 						{
 							this.FlattenPath(path + "/" + child.d(), child, indexes, counts, buffers, depth);
@@ -936,9 +936,9 @@ namespace GoogleSheets
 				this.flattenedValues.R(path, "");
 				if (!buffers.ContainsKey(path))
 				{
-					buffers.R(path, new DescriptionBuilder());
+					buffers.R(path, new TextBuilder());
 				}
-				DescriptionBuilder buffer = buffers.m(path);
+				TextBuilder buffer = buffers.m(path);
 				// Repeated values are separated by CRLF when separateLines is on, so "a" then "b"
 				// gives "a\r\nb".
 				if (this.separateLines && buffer.K() > 0)

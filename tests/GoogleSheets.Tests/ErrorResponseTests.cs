@@ -8,13 +8,13 @@ namespace GoogleSheets.Tests {
 	/// </summary>
 	public class ErrorResponseTests {
 		private static ApiException Read(params string[] pathsAndValues) {
-			JsonWriter settings = new JsonWriter();
-			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			Item settings = new Item();
+			Util.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			ErrorResponseParser parser = new ErrorResponseParser(new RequestContext(settings));
 			// The response reader marks the element the error paths share (/json/error) as it
 			// opens, then hands over each value with its path.
-			parser.MarkMatched(new DescriptionBuilder("/json/error"));
-			for (int i = 0; i < pathsAndValues.Length; i += 2) parser.ProcessResponse(new DescriptionBuilder(pathsAndValues[i]), pathsAndValues[i + 1]);
+			parser.MarkMatched(new TextBuilder("/json/error"));
+			for (int i = 0; i < pathsAndValues.Length; i += 2) parser.ProcessResponse(new TextBuilder(pathsAndValues[i]), pathsAndValues[i + 1]);
 			return parser.BuildResult();
 		}
 

@@ -49,7 +49,7 @@ namespace GoogleSheets {
 		public void B(TKey key) { Remove(key); }
 
 		/// <summary>The keys, one at a time.</summary>
-		public JsonEnumerator n() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator n() { return new KeyEnumerator(Keys); }
 	}
 
 	/// <summary>
@@ -57,9 +57,9 @@ namespace GoogleSheets {
 	/// error parser reads codes and messages side by side), y removes at an index, s inserts at an
 	/// index.
 	/// </summary>
-	public class StringList2<T> : List<T> {
-		public StringList2() { }
-		public StringList2(int capacity) : base(capacity) { }
+	public class GrowableList<T> : List<T> {
+		public GrowableList() { }
+		public GrowableList(int capacity) : base(capacity) { }
 
 		public int m() { return Count; }
 		public T K(int index) { return index < Count ? this[index] : default(T); }
@@ -115,27 +115,27 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>An untyped map: p puts, O gets (null when absent), A counts.</summary>
-	public class JsonObjectMap : Hashtable {
-		public JsonObjectMap() { }
-		public JsonObjectMap(int capacity) : base(capacity) { }
+	public class ObjectMap : Hashtable {
+		public ObjectMap() { }
+		public ObjectMap(int capacity) : base(capacity) { }
 		public void p(object key, object value) { this[key] = value; }
 		public void Put(object key, object value) { this[key] = value; }
 		public object O(object key) { return this[key]; }
 		public object Get(object key) { return this[key]; }
 		public int GetCount() { return Count; }
-		public JsonEnumerator GetKeys() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator GetKeys() { return new KeyEnumerator(Keys); }
 		public int A() { return Count; }
 
 		/// <summary>The keys, one at a time.</summary>
-		public JsonEnumerator F() { return new JsonEnumerator(Keys); }
+		public KeyEnumerator F() { return new KeyEnumerator(Keys); }
 	}
 
 	/// <summary>Walks the keys of a map as they were when it began: HS tells whether one is left, HQ gives it.</summary>
-	public sealed class JsonEnumerator {
+	public sealed class KeyEnumerator {
 		private readonly object[] keys;
 		private int index;
 
-		public JsonEnumerator(ICollection keys) {
+		public KeyEnumerator(ICollection keys) {
 			this.keys = new object[keys.Count];
 			keys.CopyTo(this.keys, 0);
 		}

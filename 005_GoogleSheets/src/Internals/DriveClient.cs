@@ -13,7 +13,7 @@ namespace GoogleSheets {
 	/// the response saved to a file (C) or a stream (A, y; R() gives it) or kept (cg), its status
 	/// line (cQ) and header lines (cr), the timeout (tH, cb), a limit on the bytes taken (tk), the
 	/// raw request and response kept when asked (KN, lX; J and dsy hold the request). A status
-	/// outside 2xx throws with the status (ApiException2, its code the status).
+	/// outside 2xx throws with the status (ComponentException, its code the status).
 	/// </summary>
 	internal class DriveClientBase : ApiClientBase {
 		private string url = "";
@@ -61,7 +61,7 @@ namespace GoogleSheets {
 		/// <summary>The component's settings: Timeout, TransferredRequest (the raw request and response kept) and CloseStreamAfterTransfer; others go to the component base.</summary>
 		protected internal virtual string ResolveSetting(RequestArguments args) {
 			if (args.p("Timeout")) { if (args.O()) return "" + timeout; timeout = args.C(); return ""; }
-			if (args.p("TransferredRequest")) { if (args.O()) return keepRaw ? "on" : "off"; keepRaw = ErrorContext.YP(args.I(), "on") || args.L(); return ""; }
+			if (args.p("TransferredRequest")) { if (args.O()) return keepRaw ? "on" : "off"; keepRaw = Util.YP(args.I(), "on") || args.L(); return ""; }
 			if (args.p("CloseStreamAfterTransfer")) { if (args.O()) return "" + closeStreams; closeStreams = args.L(); return ""; }
 			return ApplySetting(args);
 		}
@@ -145,7 +145,7 @@ namespace GoogleSheets {
 				response = (HttpWebResponse)request.GetResponse();
 			} catch (WebException e) {
 				response = e.Response as HttpWebResponse;
-				if (response == null) throw new ApiException2(e, 301, e.Message);
+				if (response == null) throw new ComponentException(e, 301, e.Message);
 			}
 			using (response) {
 				int status = (int)response.StatusCode;
@@ -156,7 +156,7 @@ namespace GoogleSheets {
 				OnStatus(status, statusLine);
 				bool success = status >= 200 && status < 300;
 				using (Stream stream = response.GetResponseStream()) Receive(stream, success);
-				if (!success) throw new ApiException2(status, statusLine);
+				if (!success) throw new ComponentException(status, statusLine);
 			}
 		}
 
@@ -176,7 +176,7 @@ namespace GoogleSheets {
 				byte[] chunk = new byte[65536];
 				long taken = 0;
 				for (int read; (read = stream.Read(chunk, 0, chunk.Length)) > 0; ) {
-					if (interrupted) throw new ApiException2(302, "The transfer was interrupted.");
+					if (interrupted) throw new ComponentException(302, "The transfer was interrupted.");
 					if (limit > 0 && taken + read > limit) read = (int)(limit - taken);
 					if (file != null) file.Write(chunk, 0, read);
 					else if (sink != null) sink.WriteRange(chunk, 0, read);
@@ -201,7 +201,7 @@ namespace GoogleSheets {
 		public string d() { return path; }
 		public void E() { if (File.Exists(path)) File.Delete(path); }
 		public static LocalFile O(string folder) {
-			string dir = ErrorContext.fY(folder) ? Path.GetTempPath() : folder;
+			string dir = Util.fY(folder) ? Path.GetTempPath() : folder;
 			string file = Path.Combine(dir, Path.GetRandomFileName());
 			File.WriteAllBytes(file, new byte[0]);
 			return new LocalFile(file);
@@ -283,43 +283,43 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>AES (the Drive client's algorithm 0).</summary>
-	internal sealed class CbcDecryptor128A : SymmetricDecryptor {
-		public CbcDecryptor128A(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("aes", key, iv, mode, padding) { }
+	internal sealed class AesDecryptor : SymmetricDecryptor {
+		public AesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("aes", key, iv, mode, padding) { }
 	}
 	/// <summary>Twofish (algorithm 9).</summary>
-	internal sealed class CbcDecryptor128B : SymmetricDecryptor {
-		public CbcDecryptor128B(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("twofish", key, iv, mode, padding) { }
+	internal sealed class TwofishDecryptor : SymmetricDecryptor {
+		public TwofishDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("twofish", key, iv, mode, padding) { }
 	}
 	/// <summary>Blowfish (algorithm 1).</summary>
-	internal sealed class CbcDecryptor64A : SymmetricDecryptor {
-		public CbcDecryptor64A(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("blowfish", key, iv, mode, padding) { }
+	internal sealed class BlowfishDecryptor : SymmetricDecryptor {
+		public BlowfishDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("blowfish", key, iv, mode, padding) { }
 	}
 	/// <summary>CAST5 (algorithm 2).</summary>
-	internal sealed class CbcDecryptor64B : SymmetricDecryptor {
-		public CbcDecryptor64B(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("cast5", key, iv, mode, padding) { }
+	internal sealed class Cast5Decryptor : SymmetricDecryptor {
+		public Cast5Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("cast5", key, iv, mode, padding) { }
 	}
 	/// <summary>DES (algorithm 3).</summary>
-	internal sealed class CbcDecryptor64C : SymmetricDecryptor {
-		public CbcDecryptor64C(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("des", key, iv, mode, padding) { }
+	internal sealed class DesDecryptor : SymmetricDecryptor {
+		public DesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("des", key, iv, mode, padding) { }
 	}
 	/// <summary>IDEA (algorithm 4).</summary>
-	internal sealed class CbcDecryptor64D : SymmetricDecryptor {
-		public CbcDecryptor64D(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("idea", key, iv, mode, padding) { }
+	internal sealed class IdeaDecryptor : SymmetricDecryptor {
+		public IdeaDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("idea", key, iv, mode, padding) { }
 	}
 	/// <summary>RC2 (algorithm 5).</summary>
-	internal sealed class CbcDecryptor64E : SymmetricDecryptor {
-		public CbcDecryptor64E(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("rc2", key, iv, mode, padding) { }
+	internal sealed class Rc2Decryptor : SymmetricDecryptor {
+		public Rc2Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("rc2", key, iv, mode, padding) { }
 	}
 	/// <summary>XXTEA, the TEA family's default (algorithm 7).</summary>
-	internal sealed class CbcDecryptor64F : SymmetricDecryptor {
-		public CbcDecryptor64F(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("xxtea", key, iv, mode, padding) { }
+	internal sealed class XxteaDecryptor : SymmetricDecryptor {
+		public XxteaDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("xxtea", key, iv, mode, padding) { }
 	}
 	/// <summary>Triple DES (algorithm 8).</summary>
-	internal sealed class CbcDecryptor64G : SymmetricDecryptor {
-		public CbcDecryptor64G(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("3des", key, iv, mode, padding) { }
+	internal sealed class TripleDesDecryptor : SymmetricDecryptor {
+		public TripleDesDecryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding, int blockBits) : base("3des", key, iv, mode, padding) { }
 	}
 	/// <summary>RC4, a stream cipher without blocks (algorithm 6).</summary>
-	internal sealed class CbcDecryptorNoBlock : SymmetricDecryptor {
-		public CbcDecryptorNoBlock(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding) : base("rc4", key, iv, mode, padding) { }
+	internal sealed class Rc4Decryptor : SymmetricDecryptor {
+		public Rc4Decryptor(byte[] key, byte[] iv, CipherMode mode, PaddingMode padding) : base("rc4", key, iv, mode, padding) { }
 	}
 }

@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		public SchemaInfo[] GetSchemas(string catalog) {
 			SchemaInfo[] schemas = GetDataAccess().GetSchemas(catalog);
 			if (schemas.Length > 0) return schemas;
-			if (!ErrorContext.fY(catalog) && !ErrorContext.YP(catalog, GetCatalogName())) return schemas;
+			if (!Util.fY(catalog) && !Util.YP(catalog, GetCatalogName())) return schemas;
 			return new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) };
 		}
 
@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		public TableInfoList GetTables(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableInfoList tables = new TableInfoList();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return ErrorContext.YP(t, info.GetTableType()); }) < 0) continue;
+				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return Util.YP(t, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
 			if (options != null && options.sort) tables.Sort();
@@ -62,7 +62,7 @@ namespace GoogleSheets {
 		public IndexInfoList GetIndexes(string catalog, string schema, string table) { return new IndexInfoList(GetDataAccess().GetIndexes(catalog, schema, table)); }
 		public ProcedureInfoList GetProcedures(string catalog, string schema, string procedure, bool skipReset) { return new ProcedureInfoList(GetProcedures(catalog, schema, procedure)); }
 		public ColumnInfo[] GetColumns(string catalog, string schema, string table, ColumnQueryOptions options) { return GetColumns(catalog, schema, table); }
-		public TableInfo2 GetColumnSet(string catalog, string schema, string table) { return new TableInfo2(GetColumns(catalog, schema, table)); }
+		public ColumnSet GetColumnSet(string catalog, string schema, string table) { return new ColumnSet(GetColumns(catalog, schema, table)); }
 
 		/// <summary>The foreign keys of a table (kind 1 imported, 2 exported), where the data access knows relations.</summary>
 		public ForeignKeyInfo[] GetForeignKeys(string catalog, string schema, string table, int kind) {
@@ -113,7 +113,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>Makes the metadata's errors: Create gives the provider error of a status.</summary>
-	internal static class ErrorFactory5 {
+	internal static class MetadataErrorFactory {
 		public static ApiException Create(int status, string message) { return new ApiException(status.ToString(System.Globalization.CultureInfo.InvariantCulture), message); }
 	}
 
@@ -150,11 +150,11 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>Matches a value against a pattern that ErrorContext.ToLikePattern made, any case.</summary>
+	/// <summary>Matches a value against a pattern that Util.ToLikePattern made, any case.</summary>
 	internal static class LikeMatcher {
 		public static bool IsMatch(string value, string pattern) { return value != null && Regex.IsMatch(value, pattern, RegexOptions.IgnoreCase | RegexOptions.Singleline); }
 		/// <summary>Whether a value matches a LIKE pattern ('%' any text, '_' one character).</summary>
-		public static bool C(string value, string like) { return IsMatch(value, ErrorContext.ToLikePattern(like)); }
+		public static bool C(string value, string like) { return IsMatch(value, Util.ToLikePattern(like)); }
 	}
 
 	/// <summary>
@@ -163,15 +163,15 @@ namespace GoogleSheets {
 	/// </summary>
 	internal sealed class ResultMapBuilder {
 		private readonly IDataConnection connection;
-		private KeyIndexMap<string, TableInfo2> tables = new KeyIndexMap<string, TableInfo2>();
+		private KeyIndexMap<string, ColumnSet> tables = new KeyIndexMap<string, ColumnSet>();
 
 		public ResultMapBuilder(IDataConnection connection) { this.connection = connection; }
 
-		public void FindColumns(SqlParser query, KeyIndexMap<string, TableInfo2> mapping) { tables = mapping; }
+		public void FindColumns(SqlParser query, KeyIndexMap<string, ColumnSet> mapping) { tables = mapping; }
 
 		public ColumnInfo R(string table, string column) {
-			TableInfo2 columns = table == null ? null : tables.m(table.ToLower());
-			if (columns == null) foreach (TableInfo2 c in tables.Values) { columns = c; break; }
+			ColumnSet columns = table == null ? null : tables.m(table.ToLower());
+			if (columns == null) foreach (ColumnSet c in tables.Values) { columns = c; break; }
 			return columns == null ? null : columns.R(column);
 		}
 	}
@@ -181,7 +181,7 @@ namespace GoogleSheets {
 		private readonly ResultMapBuilder columns;
 		private readonly string table;
 
-		public ColumnRewriteVisitor(IDataConnection connection, ResultMapBuilder columns, string catalog, string schema, string table, KeyIndexMap<string, TableInfo2> mapping) {
+		public ColumnRewriteVisitor(IDataConnection connection, ResultMapBuilder columns, string catalog, string schema, string table, KeyIndexMap<string, ColumnSet> mapping) {
 			this.columns = columns;
 			this.table = table;
 		}
@@ -199,11 +199,11 @@ namespace GoogleSheets {
 	/// ones the query names, in its order), a value is read as its column's type.
 	/// </summary>
 	internal sealed class MetadataResultSet : RowResultSet {
-		public MetadataResultSet(ExpressionList<JsonWriter> rows, SqlQueryStatement select, IConnectionHost host, ResultTypeFilter filter)
-			: base(Choose(select, host), new List<JsonWriter>(rows)) { }
+		public MetadataResultSet(ExpressionList<Item> rows, SqlQueryStatement select, IConnectionHost host, ResultTypeFilter filter)
+			: base(Choose(select, host), new List<Item>(rows)) { }
 
 		private static ColumnInfo[] Choose(SqlQueryStatement select, IConnectionHost host) {
-			TableInfo2 all = new TableInfo2(host.GetColumns(null, null, select.GetTableName()));
+			ColumnSet all = new ColumnSet(host.GetColumns(null, null, select.GetTableName()));
 			bool every = select.GetColumns() == null || select.GetColumns().Size() == 0;
 			if (!every) foreach (SqlColumn c in select.GetColumns()) if (c is SqlWildcardColumn) every = true;
 			if (every) return all.ToArray();
@@ -218,9 +218,9 @@ namespace GoogleSheets {
 	/// values in those places (RowDefinition), named by a prefix (ResultRowName).
 	/// </summary>
 	internal sealed class RowDefinition {
-		public readonly JsonObjectMap Map;
+		public readonly ObjectMap Map;
 		public readonly ObjectList Values;
-		public RowDefinition(bool ignoreCase, JsonObjectMap map, ObjectList values, ObjectList extra) { Map = map; Values = values; }
+		public RowDefinition(bool ignoreCase, ObjectMap map, ObjectList values, ObjectList extra) { Map = map; Values = values; }
 	}
 
 	internal sealed class ResultRowName {
@@ -229,7 +229,7 @@ namespace GoogleSheets {
 		public ResultRowName(string prefix, RowDefinition definition) { Prefix = prefix; Definition = definition; }
 	}
 
-	internal sealed class ResultRowSet : JsonWriter {
+	internal sealed class ResultRowSet : Item {
 		public ResultRowSet(ResultRowName name, bool readOnly) {
 			string[] names = new string[name.Definition.Values.Count];
 			foreach (DictionaryEntry e in name.Definition.Map) {
@@ -244,11 +244,11 @@ namespace GoogleSheets {
 	/// <summary>The last INSERT, UPDATE or DELETE of a connection: its table, the rows the service gave back, its batch id and statement.</summary>
 	internal sealed class BatchInfo {
 		private readonly SqlTable table;
-		private readonly ExpressionList<JsonWriter> results;
+		private readonly ExpressionList<Item> results;
 		private readonly string batchId;
 		private readonly SqlParser query;
 
-		public BatchInfo(SqlTable table, ExpressionList<JsonWriter> results, string batchId, SqlParser query) {
+		public BatchInfo(SqlTable table, ExpressionList<Item> results, string batchId, SqlParser query) {
 			this.table = table;
 			this.results = results;
 			this.batchId = batchId;
@@ -256,7 +256,7 @@ namespace GoogleSheets {
 		}
 
 		public SqlTable GetTable() { return table; }
-		public ExpressionList<JsonWriter> GetResults() { return results; }
+		public ExpressionList<Item> GetResults() { return results; }
 		public string GetBatchId() { return batchId; }
 		public SqlParser GetQuery() { return query; }
 	}
@@ -307,7 +307,7 @@ namespace GoogleSheets {
 		public string GetStatus() { return null; }
 	}
 
-	/// <summary>A metadata list whose items are narrowed by a name pattern (ApplyFilter, LIKE as in TableInfo2).</summary>
+	/// <summary>A metadata list whose items are narrowed by a name pattern (ApplyFilter, LIKE as in ColumnSet).</summary>
 	internal abstract class MetadataList<T> {
 		protected readonly List<T> items = new List<T>();
 
@@ -319,7 +319,7 @@ namespace GoogleSheets {
 		protected abstract string Field(T item, string property);
 
 		public void ApplyFilter(int kind, string pattern, string property) {
-			Regex like = new Regex(ErrorContext.ToLikePattern(pattern), RegexOptions.IgnoreCase | RegexOptions.Singleline);
+			Regex like = new Regex(Util.ToLikePattern(pattern), RegexOptions.IgnoreCase | RegexOptions.Singleline);
 			items.RemoveAll(delegate(T item) {
 				string value = Field(item, property);
 				return value == null || !like.IsMatch(value);
@@ -331,7 +331,7 @@ namespace GoogleSheets {
 		public IndexInfoList(IndexInfo[] values) : base(values) { }
 		public IndexInfo GetIndex(int i) { return items[i]; }
 		protected override string Field(IndexInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "TableName") ? item.GetTableName() : item.GetIndexName();
+			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "TableName") ? item.GetTableName() : item.GetIndexName();
 		}
 	}
 
@@ -339,7 +339,7 @@ namespace GoogleSheets {
 		public ProcedureInfoList(SpInfo[] values) : base(values) { }
 		public SpInfo GetProcedure(int i) { return items[i]; }
 		protected override string Field(SpInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
+			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
 		}
 	}
 
@@ -348,12 +348,12 @@ namespace GoogleSheets {
 		public SpParameterInfo GetParameter(int i) { return items[i]; }
 		public static implicit operator ParameterInfoList(SpParameterInfo[] values) { return new ParameterInfoList(values); }
 		protected override string Field(SpParameterInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
+			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
 		}
 	}
 
 	/// <summary>The count of an untyped map, as the metadata asks it.</summary>
 	internal static class MapExtensions {
-		public static int Count(this JsonObjectMap map) { return map.Count; }
+		public static int Count(this ObjectMap map) { return map.Count; }
 	}
 }

@@ -6,32 +6,32 @@ namespace GoogleSheets {
 	/// The part's string builder: bH appends, K gives the length, m the character at an index, t
 	/// sets the length, YJ inserts at an index.
 	/// </summary>
-	public class DescriptionBuilder {
+	public class TextBuilder {
 		private readonly StringBuilder text;
 
-		public DescriptionBuilder() { text = new StringBuilder(); }
-		public DescriptionBuilder(int capacity) { text = new StringBuilder(capacity); }
-		public DescriptionBuilder(string value) { text = new StringBuilder(value); }
+		public TextBuilder() { text = new StringBuilder(); }
+		public TextBuilder(int capacity) { text = new StringBuilder(capacity); }
+		public TextBuilder(string value) { text = new StringBuilder(value); }
 
-		public DescriptionBuilder bH(object value) { text.Append(value); return this; }
-		public DescriptionBuilder bH(char value) { text.Append(value); return this; }
-		public DescriptionBuilder bH(string value) { text.Append(value); return this; }
-		public DescriptionBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
+		public TextBuilder bH(object value) { text.Append(value); return this; }
+		public TextBuilder bH(char value) { text.Append(value); return this; }
+		public TextBuilder bH(string value) { text.Append(value); return this; }
+		public TextBuilder AppendLine(string value) { text.Append(value).Append('\n'); return this; }
 		public int K() { return text.Length; }
 		public char m(int index) { return text[index]; }
 		public void t(int length) { text.Length = length; }
 		public void F(int length) { text.Length = length; }
 		public int GetLength() { return text.Length; }
-		public DescriptionBuilder Append(string value) { text.Append(value); return this; }
-		public DescriptionBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
+		public TextBuilder Append(string value) { text.Append(value); return this; }
+		public TextBuilder YJ(int index, object value) { text.Insert(index, Convert.ToString(value)); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 
 	/// <summary>
-	/// A string that callers set and read back (not an encoder): K sets, W reads, F trims, s is the
+	/// A string that callers set and read back: K sets, W reads, F trims, s is the
 	/// length, Nq the character at an index, NK the rest from an index.
 	/// </summary>
-	public class FacebookUrlEncoder {
+	public class StringHolder {
 		private string value = "";
 
 		public void K(string value) { this.value = value ?? ""; }
@@ -73,7 +73,7 @@ namespace GoogleSheets {
 		public bool R(string text) { return string.Equals(value, text, StringComparison.OrdinalIgnoreCase); }
 		public bool g(byte[] bytes, int length) { return value == Latin1(bytes, length); }
 		public void F(string oldText, string newText) { value = value.Replace(oldText, newText); }
-		public void Nh(FacebookUrlEncoder other) { value = other.value; }
+		public void Nh(StringHolder other) { value = other.value; }
 		public void Nm(int length) { value = value.Length >= length ? value.Substring(0, length) : value.PadRight(length, '\0'); }
 		public void s(string format, object[] values) {
 			StringBuilder text = new StringBuilder();

@@ -10,7 +10,7 @@ namespace GoogleSheets {
 	/// case-insensitive comparison, parsing with a default, splitting, joining, formatting and
 	/// escaping.
 	/// </summary>
-	internal static partial class ErrorContext {
+	internal static partial class Util {
 		public static bool fY(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsEmpty(string value) { return string.IsNullOrEmpty(value); }
@@ -175,7 +175,7 @@ namespace GoogleSheets {
 		public static object aV(string value) { return value == null ? null : value.Replace("\r\n", " ").Replace('\n', ' ').Replace('\r', ' '); }
 
 		/// <summary>Copies the values of one item into another; without overwrite a value already set stays.</summary>
-		public static void az(JsonWriter from, JsonWriter to, bool overwrite) {
+		public static void az(Item from, Item to, bool overwrite) {
 			if (from == null || to == null) return;
 			foreach (string name in from.HP()) {
 				if (overwrite || to.HG(name) == 0) to.SetRaw(name, from.GetRaw(name));
@@ -204,7 +204,7 @@ namespace GoogleSheets {
 		/// wait (errormaxreqretries, errorretrywaittime). The paths stay as written, in the
 		/// response format named last.
 		/// </summary>
-		public static void R(JsonWriter settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
+		public static void R(Item settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
 			foreach (string path in messagePaths ?? new string[0]) settings.YT("errormessagepath#", path);
 			foreach (string path in codePaths ?? new string[0]) settings.YT("errorcodepath#", path);
 			if (retryValues != null && statusPaths != null && statusPaths.Length > 0) {
@@ -252,7 +252,7 @@ namespace GoogleSheets {
 		/// the listing; else the name with one level of quoting ([name], "name", `name`) removed is
 		/// left in the builder.
 		/// </summary>
-		public static bool OneLevelUnwrap(string value, DescriptionBuilder builder) {
+		public static bool OneLevelUnwrap(string value, TextBuilder builder) {
 			if (value == null) return false;
 			if (value.IndexOf('%') >= 0) return true;
 			if (builder != null) {
@@ -284,15 +284,15 @@ namespace GoogleSheets {
 		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
 		public static string L(string value, int begin) { return value.Substring(begin); }
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
-		public static string q(DescriptionBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
-		public static string[] m(string value, string separator) { return ErrorContext.KY(value, separator); }
+		public static string q(TextBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
+		public static string[] m(string value, string separator) { return Util.KY(value, separator); }
 		/// <summary>The parts of a text between the separators.</summary>
 		public static string[] Substring(string value, string separator) { return value.Split(new string[] { separator }, StringSplitOptions.None); }
 		public static string m(string value, int begin, int end) { return Substring(value, begin, end); }
 	}
 
 	/// <summary>Makes the provider's error for a source and a message.</summary>
-	internal static class ErrorFactory2 {
+	internal static class ApiErrorFactory {
 		public static ApiException j(string source, string message) { return new ApiException(source, message); }
 		/// <summary>An error whose message is a format with its arguments.</summary>
 		public static ApiException j(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
@@ -337,7 +337,7 @@ namespace GoogleSheets {
 			string v = value.Trim();
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
-		public static int W(string value) { return ErrorContext.YD(value, 0); }
+		public static int W(string value) { return Util.YD(value, 0); }
 		/// <summary>A whole number as long; throws when the text is none.</summary>
 		public static long R(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}

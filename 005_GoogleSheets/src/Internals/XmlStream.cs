@@ -20,23 +20,23 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class IndexedStreamBase {
 		protected internal Exception Q;
-		protected internal DescriptionBuilder m = new DescriptionBuilder();
-		protected internal DescriptionBuilder r = new DescriptionBuilder();
+		protected internal TextBuilder m = new TextBuilder();
+		protected internal TextBuilder r = new TextBuilder();
 		protected internal string D = "";
 		protected internal ElementIndexStack aqb = new ElementIndexStack();
-		protected internal DescriptionBuilder aqc = new DescriptionBuilder();
+		protected internal TextBuilder aqc = new TextBuilder();
 		protected internal XmlAttributeList X = new XmlAttributeList();
 		protected internal string aqk = "";
 		/// <summary>The rows being built.</summary>
 		protected internal XmlRowBuilder j = new XmlRowBuilder();
 		/// <summary>The element map (path to column name) and whether one is loaded.</summary>
-		protected internal JsonObjectMap N = new JsonObjectMap();
+		protected internal ObjectMap N = new ObjectMap();
 		protected internal bool aqd;
 		/// <summary>The element map names indexed steps (U), a trailing index (t), and steps whose [0] may be left out (aql), aliased in aqm.</summary>
 		protected internal bool U, t, aql;
 		protected internal KeyIndexMap<string, string> aqm = new KeyIndexMap<string, string>();
 		/// <summary>The repeat paths; b: none given, the root element is the row.</summary>
-		protected internal JsonObjectMap l = new JsonObjectMap();
+		protected internal ObjectMap l = new ObjectMap();
 		protected internal bool b = true;
 		/// <summary>Attributes are read as values (path@name).</summary>
 		protected internal bool apy = true;
@@ -48,7 +48,7 @@ namespace GoogleSheets {
 		private readonly XmlPushTokenizer tokens = new XmlPushTokenizer();
 		private readonly List<int> pathMarks = new List<int>();
 		private readonly List<int> nameMarks = new List<int>();
-		private readonly List<DescriptionBuilder> texts = new List<DescriptionBuilder>();
+		private readonly List<TextBuilder> texts = new List<TextBuilder>();
 		private readonly List<Dictionary<string, int>> siblings = new List<Dictionary<string, int>>();
 		private readonly List<bool> hasChildren = new List<bool>();
 		private readonly List<string> headers = new List<string>();
@@ -76,7 +76,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The element map, when it has entries.</summary>
-		public void xr(JsonObjectMap map) {
+		public void xr(ObjectMap map) {
 			if (map != null && map.A() > 0) LoadValueMap(map);
 		}
 
@@ -98,16 +98,16 @@ namespace GoogleSheets {
 		}
 
 		public virtual void ResetValueMap(ExpressionList<string> columns) {
-			l = new JsonObjectMap();
+			l = new ObjectMap();
 			for (int i = 0; i < columns.GetCount(); i++) l.p(Normalize(columns.ItemAt(i), c), "");
 			b = l.A() == 0;
 		}
 
 		/// <summary>Loads the element map (path to column name) and the index flags its paths need.</summary>
-		public virtual void LoadValueMap(JsonObjectMap map) {
+		public virtual void LoadValueMap(ObjectMap map) {
 			N = o(map, c, false);
 			aqd = N.A() > 0;
-			JsonEnumerator keys = N.F();
+			KeyEnumerator keys = N.F();
 			while (keys.HS()) {
 				string path = (string)keys.HQ();
 				string attribute = "";
@@ -128,7 +128,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Paths whose repeated values the indexed streams gather; the plain stream keeps none.</summary>
-		public virtual void IndexPaths(JsonObjectMap map) { }
+		public virtual void IndexPaths(ObjectMap map) { }
 
 		/// <summary>A continuation of an earlier read; the plain stream keeps nothing across reads.</summary>
 		public virtual void SetActive(bool value) { }
@@ -156,7 +156,7 @@ namespace GoogleSheets {
 			m.bH('/').bH(step);
 			r.bH('/').bH(step);
 			if (place > 0) r.bH('[').bH(place).bH(']');
-			texts.Add(aqc = new DescriptionBuilder());
+			texts.Add(aqc = new TextBuilder());
 			string path = m.ToString();
 			if (!j.X() && (l.ContainsKey(path) || (b && pathMarks.Count == 1))) j.u(path);
 			WriteElementAttributes(uri, qName, localName, isEmpty);
@@ -191,7 +191,7 @@ namespace GoogleSheets {
 			siblings.RemoveAt(siblings.Count - 1);
 			hasChildren.RemoveAt(last);
 			aqb.Pop();
-			aqc = texts.Count > 0 ? texts[texts.Count - 1] : new DescriptionBuilder();
+			aqc = texts.Count > 0 ? texts[texts.Count - 1] : new TextBuilder();
 		}
 
 		/// <summary>The value of a leaf element, under its mapped column.</summary>
@@ -222,10 +222,10 @@ namespace GoogleSheets {
 		/// <summary>Writes each finished row into the context's output row and pushes it, or hands it to the listener.</summary>
 		protected internal virtual void FlushIfPending() {
 			ArrayList values;
-			JsonObjectMap names;
+			ObjectMap names;
 			while (j.Take(out values, out names)) {
 				rows++;
-				JsonWriter row = h.lM();
+				Item row = h.lM();
 				row.He(true);
 				row.bc(values);
 				row.HZ(names);
@@ -235,8 +235,8 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>A map with its paths in the stream's form (leading '/', no trailing '/', prefixes kept or dropped); inverted when asked.</summary>
-		protected internal static JsonObjectMap o(JsonObjectMap map, bool keepPrefixes, bool invert) {
-			JsonObjectMap result = new JsonObjectMap();
+		protected internal static ObjectMap o(ObjectMap map, bool keepPrefixes, bool invert) {
+			ObjectMap result = new ObjectMap();
 			if (map == null) return result;
 			foreach (DictionaryEntry entry in map) {
 				if (invert) result.p(entry.Value, Normalize((string)entry.Key, keepPrefixes));
@@ -328,8 +328,8 @@ namespace GoogleSheets {
 		public override void FlushPending() { CloseFlatten(); }
 		public virtual void CloseFlatten() { base.FlushPending(); }
 
-		public override void LoadValueMap(JsonObjectMap map) { RejectElementMap(map); }
-		public virtual void RejectElementMap(JsonObjectMap map) { base.LoadValueMap(map); }
+		public override void LoadValueMap(ObjectMap map) { RejectElementMap(map); }
+		public virtual void RejectElementMap(ObjectMap map) { base.LoadValueMap(map); }
 
 		public override void ResetValueMap(ExpressionList<string> columns) {
 			base.ResetValueMap(columns);
@@ -372,7 +372,7 @@ namespace GoogleSheets {
 	/// of each column is kept (p).
 	/// </summary>
 	internal sealed class XmlRowBuilder {
-		private readonly Queue<KeyValuePair<ArrayList, JsonObjectMap>> done = new Queue<KeyValuePair<ArrayList, JsonObjectMap>>();
+		private readonly Queue<KeyValuePair<ArrayList, ObjectMap>> done = new Queue<KeyValuePair<ArrayList, ObjectMap>>();
 		private List<string> columns = new List<string>();
 		private Dictionary<string, object> values = new Dictionary<string, object>();
 		private readonly Dictionary<string, string> columnOfPath = new Dictionary<string, string>();
@@ -400,12 +400,12 @@ namespace GoogleSheets {
 			open = false;
 			if (columns.Count == 0) return;
 			ArrayList row = new ArrayList();
-			JsonObjectMap names = new JsonObjectMap();
+			ObjectMap names = new ObjectMap();
 			foreach (string column in columns) {
 				names.p(column, row.Count);
 				row.Add(values[column]);
 			}
-			done.Enqueue(new KeyValuePair<ArrayList, JsonObjectMap>(row, names));
+			done.Enqueue(new KeyValuePair<ArrayList, ObjectMap>(row, names));
 		}
 
 		public void q(string e, string column, string value) { Set(e, column, value, false); }
@@ -442,11 +442,11 @@ namespace GoogleSheets {
 			list.Add(value);
 		}
 
-		public bool Take(out ArrayList row, out JsonObjectMap names) {
+		public bool Take(out ArrayList row, out ObjectMap names) {
 			row = null;
 			names = null;
 			if (done.Count == 0) return false;
-			KeyValuePair<ArrayList, JsonObjectMap> next = done.Dequeue();
+			KeyValuePair<ArrayList, ObjectMap> next = done.Dequeue();
 			row = next.Key;
 			names = next.Value;
 			return true;

@@ -12,17 +12,17 @@ namespace GoogleSheets {
 	/// that name, HG counts a name's values and Yk reads one of them. HZ and bc replace the name map
 	/// and the values, so a row can be renamed or refilled as a whole.
 	/// </summary>
-	internal class JsonWriter {
+	internal class Item {
 		private ObjectList values = new ObjectList();
-		private JsonObjectMap names = NewNameMap();
+		private ObjectMap names = NewNameMap();
 		private bool indexed;
 
-		private static JsonObjectMap NewNameMap() {
+		private static ObjectMap NewNameMap() {
 			return new NameMap();
 		}
 
 		/// <summary>A name map whose string keys match without regard to case.</summary>
-		private sealed class NameMap : JsonObjectMap {
+		private sealed class NameMap : ObjectMap {
 			public NameMap() : base() { }
 			protected override int GetHash(object key) { string s = key as string; return s != null ? StringComparer.OrdinalIgnoreCase.GetHashCode(s) : key.GetHashCode(); }
 			protected override bool KeyEquals(object item, object key) {
@@ -167,11 +167,11 @@ namespace GoogleSheets {
 		public ObjectList HY() { return values; }
 
 		/// <summary>The map of names to positions.</summary>
-		public JsonObjectMap Ha() { return names; }
+		public ObjectMap Ha() { return names; }
 
 		/// <summary>Takes another map of names to positions.</summary>
-		public void HZ(JsonObjectMap map) {
-			JsonObjectMap copy = NewNameMap();
+		public void HZ(ObjectMap map) {
+			ObjectMap copy = NewNameMap();
 			if (map != null) foreach (DictionaryEntry entry in map) copy[entry.Key] = entry.Value;
 			names = copy;
 		}
@@ -202,7 +202,7 @@ namespace GoogleSheets {
 
 	/// <summary>Makes the items that operations fill.</summary>
 	internal static class ApiRequestFactory {
-		public static JsonWriter K() { return new JsonWriter(); }
-		public static JsonWriter CreateRow() { return new JsonWriter(); }
+		public static Item K() { return new Item(); }
+		public static Item CreateRow() { return new Item(); }
 	}
 }
