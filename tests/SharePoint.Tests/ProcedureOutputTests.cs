@@ -7,9 +7,9 @@ using Xunit;
 namespace SharePoint.Tests
 {
     /// <summary>
-    /// Cases for mends of issue 49: the outputs a procedure declares are the ones it fills.
+    /// The outputs a procedure declares are the ones it fills.
     /// </summary>
-    public class MendTestsD
+    public class ProcedureOutputTests
     {
         [Fact]
         public void AddAttachmentFillsItsResultOutput()

@@ -9,7 +9,7 @@ namespace SharePoint.Tests
     /// reply to its listener, and the service document reader (TablesFeedReader), which keeps the
     /// start of a feed as a sample.
     /// </summary>
-    public class MendTestsB
+    public class RestReplyReaderTests
     {
         private sealed class Entries : IParseListener
         {

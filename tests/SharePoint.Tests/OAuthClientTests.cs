@@ -12,7 +12,7 @@ namespace SharePoint.Tests
     /// against a server on 127.0.0.1, and the OAuth 1.0 header of requests signed one after another;
     /// the host the SharePoint token request names as its resource.
     /// </summary>
-    public class OAuthClientMendTests
+    public class OAuthClientTests
     {
         [Fact]
         public void ACodeExchangedWithBasicClientAuthenticationIsSentAsAnAuthorizationCodeGrant()

@@ -8,10 +8,10 @@ using Xunit;
 namespace SharePoint.Tests
 {
     /// <summary>
-    /// Mends of issue 49 (third share): a connection that is closed and opened again builds its
+    /// A connection that is closed and opened again builds its
     /// metadata chain again, so it reads the view definitions as they are now.
     /// </summary>
-    public class MendTestsC
+    public class UserDefinedViewTests
     {
         [Fact]
         public void AReopenedConnectionReadsItsDefinedViewsAgain()
