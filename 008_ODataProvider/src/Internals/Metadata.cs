@@ -5,7 +5,7 @@ using EvdeFen.Sql;
 namespace ODataProvider
 {
 	/// <summary>What a table listing asks for: A the tables, V the views.</summary>
-	internal enum mr
+	internal enum TableListKind
 	{
 		A,
 		V

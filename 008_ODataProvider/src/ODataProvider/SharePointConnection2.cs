@@ -3782,7 +3782,7 @@ namespace ODataProvider
 				long finished;
 				try
 				{
-					tables = ListTableInfosCore(catalog, schema, table, null, mr.A);
+					tables = ListTableInfosCore(catalog, schema, table, null, TableListKind.A);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
@@ -3829,7 +3829,7 @@ namespace ODataProvider
 				long finished;
 				try
 				{
-					tables = ListTableInfosCore(catalog, schema, table, tableTypes, mr.A);
+					tables = ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.A);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
@@ -3881,7 +3881,7 @@ namespace ODataProvider
 					string viewName = view;
 					string[] viewTypes = new string[1];
 					viewTypes[0] = "VIEW";
-					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, mr.V);
+					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, TableListKind.V);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
@@ -4314,10 +4314,10 @@ namespace ODataProvider
 				return null;
 			}
 
-			private EvdeFen.Sql.TableInfo[] ListTableInfosCore(string catalog, string schema, string table, string[] tableTypes, mr kind)
+			private EvdeFen.Sql.TableInfo[] ListTableInfosCore(string catalog, string schema, string table, string[] tableTypes, TableListKind kind)
 			{
 				bool queryProvider = true;
-				bool isTables = kind == mr.A;
+				bool isTables = kind == TableListKind.A;
 
 				owner.settings.LoadFromConnection(owner);
 				SharePointConnection2.ConnectionSettings currentSettings = owner.settings;
@@ -4434,7 +4434,7 @@ namespace ODataProvider
 							tableName = StringHelper.GT(tableName);
 							changed = true;
 						}
-						if (currentSettings.ReturnViewsAsTables && kind == mr.V && !StringHelper.sN(tableType, "TABLE"))
+						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.sN(tableType, "TABLE"))
 						{
 							tableType = "TABLE";
 							changed = true;
@@ -4453,9 +4453,9 @@ namespace ODataProvider
 				// With ReturnViewsAsTables, a table listing also appends the views. Their type was
 				// turned into "TABLE" by the pass above in the recursive call, which runs with
 				// kind V.
-				if (currentSettings.ReturnViewsAsTables && kind == mr.A)
+				if (currentSettings.ReturnViewsAsTables && kind == TableListKind.A)
 				{
-					result.m(ListTableInfosCore(catalog, schema, table, tableTypes, mr.V));
+					result.m(ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.V));
 				}
 				return result.ToArray();
 			}
