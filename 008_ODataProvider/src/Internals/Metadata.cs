@@ -12,7 +12,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>A data access that lists tables of the given types (the data connection's logging access, and the next one where it has it).</summary>
-	internal interface Sz
+	internal interface ITableTypeLister
 	{
 		TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes);
 	}

@@ -2655,9 +2655,9 @@ namespace ODataProvider
 						{
 							EvdeFen.Sql.SchemaInfo schemaInfo = schemaEnumerator.get_Current();
 
-							if (access is Sz) 
+							if (access is ITableTypeLister) 
 							{
-								tables.m(((Sz)access).ListTablesLogged(schemaInfo.GetCatalogName(), schemaInfo.GetSchemaName(), tableFilter, tableTypes));
+								tables.m(((ITableTypeLister)access).ListTablesLogged(schemaInfo.GetCatalogName(), schemaInfo.GetSchemaName(), tableFilter, tableTypes));
 							}
 							else
 							{
@@ -2668,9 +2668,9 @@ namespace ODataProvider
 				}
 				else
 				{
-					if (access is Sz) 
+					if (access is ITableTypeLister) 
 					{
-						tables.m(((Sz)access).ListTablesLogged(catalogFilter, schemaFilter, tableFilter, tableTypes));
+						tables.m(((ITableTypeLister)access).ListTablesLogged(catalogFilter, schemaFilter, tableFilter, tableTypes));
 					}
 					else
 					{
@@ -3628,7 +3628,7 @@ namespace ODataProvider
 			return isPattern;
 		}
 
-		internal sealed class LoggingDataAccess : ProxyIDataAccess, Sz, IDataAccess, IRelationalDataAccess
+		internal sealed class LoggingDataAccess : ProxyIDataAccess, ITableTypeLister, IDataAccess, IRelationalDataAccess
 		{
 			private bool useExtendedTables = false;
 			private SharePointConnection2 owner;
@@ -4373,9 +4373,9 @@ namespace ODataProvider
 					EvdeFen.Sql.IDataAccess next = GetNext();
 					if (isTables)
 					{
-						if (next is Sz && useExtendedTables)
+						if (next is ITableTypeLister && useExtendedTables)
 						{
-							result.m(((Sz)next).ListTablesLogged(catalog, schema, table, tableTypes));
+							result.m(((ITableTypeLister)next).ListTablesLogged(catalog, schema, table, tableTypes));
 						}
 						else
 						{
