@@ -18,9 +18,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>An error a data access raises for a metadata call it does not serve (the connection then falls back).</summary>
-	internal class fA : Exception
+	internal class MetadataNotSupportedException : Exception
 	{
-		public fA(string message) : base(message) { }
+		public MetadataNotSupportedException(string message) : base(message) { }
 	}
 
 	/// <summary>A list of foreign keys.</summary>

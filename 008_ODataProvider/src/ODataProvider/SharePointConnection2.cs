@@ -3192,7 +3192,7 @@ namespace ODataProvider
 					}
 				}
 			}
-			catch (fA)
+			catch (MetadataNotSupportedException)
 			{
 			}
 
