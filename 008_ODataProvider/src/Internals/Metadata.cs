@@ -24,7 +24,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>A list of foreign keys.</summary>
-	internal sealed class UI
+	internal sealed class ForeignKeyList
 	{
 		private readonly List<ForeignKeyInfo> keys = new List<ForeignKeyInfo>();
 

@@ -2936,13 +2936,13 @@ namespace ODataProvider
 				// column query per table.
 				EvdeFen.Sql.ColumnInfo[] keyColumns = GetKeyColumns(catalog, schema, table);
 				EvdeFen.Sql.TableInfo[] tables = GetTables(catalog, schema, null);
-				UI allKeys = new UI();
+				ForeignKeyList allKeys = new ForeignKeyList();
 				foreach (EvdeFen.Sql.TableInfo tableInfo in tables)
 				{
 					allKeys.m(GetReferencedForeignKeys(tableInfo.GetCatalogName(), tableInfo.GetSchemaName(), tableInfo.GetTableName()));
 				}
 				ForeignKeyInfo[] candidates = allKeys.m();
-				UI exportedKeys = new UI();
+				ForeignKeyList exportedKeys = new ForeignKeyList();
 				foreach (EvdeFen.Sql.ColumnInfo keyColumn in keyColumns)
 				{
 					foreach (EvdeFen.Sql.ForeignKeyInfo candidate in candidates)
@@ -3418,7 +3418,7 @@ namespace ODataProvider
 		{
 			ColumnResolver columns = this.ListColumnsWithOption(catalog, schema, table, true);
 
-			UI foreignKeys = new UI();
+			ForeignKeyList foreignKeys = new ForeignKeyList();
 			EvdeFen.Sql.ColumnInfo[] allColumns = columns.W();
 			for (int index = 0; index < allColumns.Length; index++)
 			{
@@ -3436,7 +3436,7 @@ namespace ODataProvider
 		{
 			string reference = column.GetReference();
 
-			UI foreignKeys = new UI();
+			ForeignKeyList foreignKeys = new ForeignKeyList();
 			if (!StringHelper.GD(reference))
 			{
 				// Wrapping in parentheses lets "A.Id, B.Id" parse as one expression list. A single
