@@ -50,9 +50,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The API profile in a .APIP file at a path.</summary>
-	internal sealed class Pf : ProfileStore
+	internal sealed class ApiProfileFile : ProfileStore
 	{
-		public Pf(string path)
+		public ApiProfileFile(string path)
 		{
 			location = path;
 		}

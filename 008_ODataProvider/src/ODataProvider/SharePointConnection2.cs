@@ -2314,14 +2314,14 @@ namespace ODataProvider
 				string profile = GetConnectionProperty("profile");
 				if (StringHelper.z(profile, ".APIP", true))
 				{
-					profileStore = new Pf(profile);
+					profileStore = new ApiProfileFile(profile);
 				}
 				else
 				{
 					string location = this.GetLocation();
 					if (StringHelper.z(location, ".APIP", true))
 					{
-						profileStore = new Pf(location);
+						profileStore = new ApiProfileFile(location);
 					}
 				}
 			}
