@@ -116,9 +116,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The result of an internal procedure run: no rows.</summary>
-	internal sealed class bz : ResultSetOperation
+	internal sealed class EmptyResult : ResultSetOperation
 	{
-		public bz() : base(0) { }
+		public EmptyResult() : base(0) { }
 	}
 
 	/// <summary>A schema script found to run.</summary>

@@ -28,10 +28,10 @@ namespace ODataProvider
 		protected internal override IResultSet EB()
 		{
 			MetadataStore store = azl.EE();
-			// With no metadata store an empty bz result is returned instead of failing.
+			// With no metadata store an empty result is returned instead of failing.
 			if (store == null)
 			{
-				return new bz();
+				return new EmptyResult();
 			}
 			ValueList<BuilderState> rows = store.G();
 			return new ResultSetAdapter(rows, t.GetStatement(), azl, this);

@@ -242,7 +242,7 @@ namespace ODataProvider
             RecordBuffer buffer = new RecordBuffer();
             CommandArguments arguments = handle.c(QueryRequest.l(table.GetName(), values), buffer);
             handle.e(arguments, ticket);
-            return new bz();
+            return new EmptyResult();
         }
 
         private int executionMode = -1;
