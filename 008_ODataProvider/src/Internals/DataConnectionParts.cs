@@ -130,9 +130,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>A schema script run for its rows (s: by name; no rows when the script is optional and not there).</summary>
-	internal sealed class wm : QueryHandle
+	internal sealed class SchemaScriptQuery : QueryHandle
 	{
-		public wm(SharePointConnection2 connection, object context) : base(connection, context)
+		public SchemaScriptQuery(SharePointConnection2 connection, object context) : base(connection, context)
 		{
 		}
 

@@ -2065,7 +2065,7 @@ namespace ODataProvider
 			ValueList<BuilderState> rows;
 			try
 			{
-				wm query = new wm(this, null);
+				SchemaScriptQuery query = new SchemaScriptQuery(this, null);
 				// A CompileException from the query yields an empty list instead of failing the
 				// open.
 				rows = query.s("sys_connect.rsd", true);
