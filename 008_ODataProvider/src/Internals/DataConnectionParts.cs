@@ -149,9 +149,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The general batch manager: each statement of the batch runs on its own.</summary>
-	internal sealed class Uh : BatchOperationManager
+	internal sealed class GeneralBatchManager : BatchOperationManager
 	{
-		public Uh(SharePointConnection2 connection) : base(connection)
+		public GeneralBatchManager(SharePointConnection2 connection) : base(connection)
 		{
 		}
 	}

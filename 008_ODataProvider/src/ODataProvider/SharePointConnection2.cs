@@ -1488,7 +1488,7 @@ namespace ODataProvider
 			// "General" mode always uses the general batch manager, whatever the keywords say.
 			if (StringHelper.sN("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
 			{
-				return new Uh(this);
+				return new GeneralBatchManager(this);
 			}
 			// The bulk manager is chosen only when the keyword matching the statement kind is
 			// present. For example, BULK_UPDATE enables it for UPDATE only.
