@@ -157,9 +157,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The bulk batch manager (a BULK_* keyword of the statement kind): the statements run as a batch.</summary>
-	internal sealed class ml : BatchOperationManager
+	internal sealed class BulkBatchManager : BatchOperationManager
 	{
-		public ml(SharePointConnection2 connection) : base(connection)
+		public BulkBatchManager(SharePointConnection2 connection) : base(connection)
 		{
 		}
 	}

@@ -1527,7 +1527,7 @@ namespace ODataProvider
 			}
 			if (useBulk)
 			{
-				return new ml(this);
+				return new BulkBatchManager(this);
 			}
 			else
 			{
