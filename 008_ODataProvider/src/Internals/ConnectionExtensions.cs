@@ -7,7 +7,7 @@ namespace ODataProvider
 	/// which the data connection creates): the keywords a statement on a table may batch, or null
 	/// for the process-wide list.
 	/// </summary>
-	internal interface bQ
+	internal interface ITableCapabilities
 	{
 		string[] xQ(string catalog, string schema, string table);
 	}

@@ -1130,7 +1130,7 @@ namespace ODataProvider
 			return extensions.BulkInfoColumns;
 		}
 
-		public bQ GetCapabilities()
+		public ITableCapabilities GetCapabilities()
 		{
 			return extensions.CapabilitySettings;
 		}
@@ -1538,7 +1538,7 @@ namespace ODataProvider
 		public string[] GetBatchKeywords(SqlStatement statement)
 		{
 			string[] keywords = null;
-			bQ capabilities = GetCapabilities();
+			ITableCapabilities capabilities = GetCapabilities();
 			// Customized capabilities decide per table and give null when there is no table.
 			// Otherwise the process-wide keyword list applies to every table.
 			if (capabilities != null)
@@ -2283,7 +2283,7 @@ namespace ODataProvider
 				if (configured is Type)
 				{
 					Type extensionType = (Type)configured;
-					bQ capabilities = extensionType == null ? null : (bQ)Activator.CreateInstance(extensionType);
+					ITableCapabilities capabilities = extensionType == null ? null : (ITableCapabilities)Activator.CreateInstance(extensionType);
 					AttachConnection(capabilities);
 					extensions.CapabilitySettings = capabilities;
 				}
@@ -4611,7 +4611,7 @@ namespace ODataProvider
 			public EvdeFen.Sql.IDataTypeExtension DataTypeExtension;
 			public EvdeFen.Sql.IFunctionResolver FunctionResolverExtension;
 			public Ur BulkInfoColumns;
-			public bQ CapabilitySettings;
+			public ITableCapabilities CapabilitySettings;
 		}
 
 		internal sealed class ProviderCapabilities
