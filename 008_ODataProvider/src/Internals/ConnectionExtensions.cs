@@ -16,7 +16,7 @@ namespace ODataProvider
 	/// The bulk information columns of a provider (the ExternalBulkInfoColumns option names a type of
 	/// it, which the data connection creates and hands out as an extension object by this type).
 	/// </summary>
-	internal interface Ur
+	internal interface IBulkInfoColumns
 	{
 	}
 }

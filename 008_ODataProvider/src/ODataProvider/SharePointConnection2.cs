@@ -1113,7 +1113,7 @@ namespace ODataProvider
 			{
 				return extensions.FunctionResolverExtension;
 			}
-			else if (extensionType == typeof(Ur))
+			else if (extensionType == typeof(IBulkInfoColumns))
 			{
 				return extensions.BulkInfoColumns;
 			}
@@ -1125,7 +1125,7 @@ namespace ODataProvider
 			return extensions.DataTypeExtension;
 		}
 
-		public Ur GetExternalBulkInfo()
+		public IBulkInfoColumns GetExternalBulkInfo()
 		{
 			return extensions.BulkInfoColumns;
 		}
@@ -2267,7 +2267,7 @@ namespace ODataProvider
 				if (configured is Type)
 				{
 					Type extensionType = (Type)configured;
-					Ur bulkInfo = extensionType == null ? null : (Ur)Activator.CreateInstance(extensionType);
+					IBulkInfoColumns bulkInfo = extensionType == null ? null : (IBulkInfoColumns)Activator.CreateInstance(extensionType);
 					AttachConnection(bulkInfo);
 					extensions.BulkInfoColumns = bulkInfo;
 				}
@@ -4610,7 +4610,7 @@ namespace ODataProvider
 			public EvdeFen.Sql.IProviderOptionsExtension ProviderOptionsExtension;
 			public EvdeFen.Sql.IDataTypeExtension DataTypeExtension;
 			public EvdeFen.Sql.IFunctionResolver FunctionResolverExtension;
-			public Ur BulkInfoColumns;
+			public IBulkInfoColumns BulkInfoColumns;
 			public ITableCapabilities CapabilitySettings;
 		}
 
