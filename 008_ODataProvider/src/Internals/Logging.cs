@@ -125,12 +125,12 @@ namespace ODataProvider
 	}
 
 	/// <summary>The connection's logger: writes through the named Logger, levels up to the verbosity.</summary>
-	internal sealed class ej : ILogger
+	internal sealed class NamedLogger : ILogger
 	{
 		private readonly string name;
 		private readonly int verbosity;
 
-		public ej(string name, int verbosity)
+		public NamedLogger(string name, int verbosity)
 		{
 			this.name = name;
 			this.verbosity = verbosity;

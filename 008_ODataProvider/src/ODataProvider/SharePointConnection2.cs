@@ -237,9 +237,9 @@ namespace ODataProvider
 
 			if (logger != null)
 			{
-				if (logger is ej)
+				if (logger is NamedLogger)
 				{
-					((ej)logger).G();
+					((NamedLogger)logger).G();
 				}
 				logger = null;
 			}
@@ -713,9 +713,9 @@ namespace ODataProvider
 		public void SetLogSink(ILogSink sink)
 		{
 			logSink = sink;
-			if (logger is ej)
+			if (logger is NamedLogger)
 			{
-				((ej)logger).G(sink);
+				((NamedLogger)logger).G(sink);
 			}
 			else
 			{
@@ -1935,7 +1935,7 @@ namespace ODataProvider
 					}
 
 					string loggerName = fileLogger.q();
-					logger = new ej(loggerName, verbosity);
+					logger = new NamedLogger(loggerName, verbosity);
 				}
 
 				// The effective log file is written back, so later reads of "Logfile" and the
