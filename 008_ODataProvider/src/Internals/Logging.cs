@@ -187,12 +187,12 @@ namespace ODataProvider
 	}
 
 	/// <summary>The connection's logger over a log writer: levels up to the verbosity (and level -1) go to the writer.</summary>
-	internal sealed class eI : ILogger
+	internal sealed class LogWriterLogger : ILogger
 	{
 		private readonly LogWriter writer;
 		private readonly int verbosity;
 
-		public eI(LogWriter writer, int verbosity)
+		public LogWriterLogger(LogWriter writer, int verbosity)
 		{
 			this.writer = writer;
 			this.verbosity = verbosity;

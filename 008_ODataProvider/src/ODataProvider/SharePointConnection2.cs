@@ -916,7 +916,7 @@ namespace ODataProvider
 		{
 			if (logger == null && logWriter != null)
 			{
-				logger = new eI(logWriter, this.GetVerbosity());
+				logger = new LogWriterLogger(logWriter, this.GetVerbosity());
 			}
 			return logger;
 		}
