@@ -378,7 +378,7 @@ namespace ODataProvider
 namespace ODataProvider
 {
 	/// <summary>A batch manager's options: SetBatchSize(1, n) sets the insert options, (2, n) the update options.</summary>
-	internal interface mA
+	internal interface IBatchSizeOptions
 	{
 		void SetBatchSize(int kind, int options);
 	}

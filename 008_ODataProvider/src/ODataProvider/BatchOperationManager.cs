@@ -7,7 +7,7 @@ namespace ODataProvider
     /// Collects statements with their parameter sets and runs them one by one, keeping rows
     /// affected and errors for each index.
     /// </summary>
-    internal class BatchOperationManager : IBatchOperationMgr, mA
+    internal class BatchOperationManager : IBatchOperationMgr, IBatchSizeOptions
     {
         private int updateOptions = 0;
         private static object RemoveMarker = new object();
