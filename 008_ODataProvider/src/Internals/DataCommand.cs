@@ -87,7 +87,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>The INSERT operation: the row goes through the data access chain.</summary>
-	internal sealed class NP : DataCommand
+	internal sealed class InsertCommand : DataCommand
 	{
 		protected internal override bool Av()
 		{

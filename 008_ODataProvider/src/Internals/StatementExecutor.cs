@@ -230,7 +230,7 @@ namespace ODataProvider
 		{
 			switch (parsed.GetStatementType())
 			{
-				case StatementType.INSERT: return new NP();
+				case StatementType.INSERT: return new InsertCommand();
 				case StatementType.UPDATE: return new DataCommand();
 				case StatementType.DELETE: return new DeleteCommand2();
 				case StatementType.UPSERT: return new UpsertCommand();

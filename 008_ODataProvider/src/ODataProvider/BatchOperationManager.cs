@@ -203,7 +203,7 @@ namespace ODataProvider
                 {
                     if (insertCommand == null)
                     {
-                        insertCommand = new NP();
+                        insertCommand = new InsertCommand();
                         insertCommand.G(1);
                         insertCommand.m(this.connection);
                     }
