@@ -8,9 +8,9 @@ using EvdeFen.Sql;
 namespace ODataProvider
 {
 	/// <summary>The metadata tables answer every query on them themselves.</summary>
-	internal sealed class mP : QueryEvaluationResult
+	internal sealed class MetadataTablesEvaluation : QueryEvaluationResult
 	{
-		public mP(SQLQuery query) : base(query)
+		public MetadataTablesEvaluation(SQLQuery query) : base(query)
 		{
 		}
 	}

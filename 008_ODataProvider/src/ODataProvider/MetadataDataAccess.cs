@@ -65,7 +65,7 @@ namespace ODataProvider {
 		}
 
 		public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query) {
-			return new mP(query);
+			return new MetadataTablesEvaluation(query);
 		}
 		
 		public EvdeFen.Sql.IDataConnection GetConnection() {
