@@ -517,12 +517,12 @@ namespace ODataProvider
 	}
 
 	/// <summary>A pseudo column a PseudoColumns setting names: its table (or *) and column.</summary>
-	internal sealed class md
+	internal sealed class PseudoColumnSetting
 	{
 		public readonly string Table;
 		public readonly string Column;
 
-		public md(string table, string column)
+		public PseudoColumnSetting(string table, string column)
 		{
 			Table = table;
 			Column = column;
@@ -564,9 +564,9 @@ namespace ODataProvider
 		}
 
 		/// <summary>The pseudo columns a PseudoColumns setting ("Table=Column,*=Column") gives a table name pattern.</summary>
-		public static ValueList<md> Uk(string setting, string tablePattern)
+		public static ValueList<PseudoColumnSetting> Uk(string setting, string tablePattern)
 		{
-			ValueList<md> columns = new ValueList<md>();
+			ValueList<PseudoColumnSetting> columns = new ValueList<PseudoColumnSetting>();
 			if (StringHelper.GD(setting)) return columns;
 			foreach (string entry in StringHelper.Split(setting, true, ','))
 			{
@@ -574,15 +574,15 @@ namespace ODataProvider
 				if (equals <= 0) continue;
 				string table = entry.Substring(0, equals).Trim();
 				string column = entry.Substring(equals + 1).Trim();
-				if (table == "*" || tablePattern == null || StringHelper.sN(table, tablePattern)) columns.Add(new md(table, column));
+				if (table == "*" || tablePattern == null || StringHelper.sN(table, tablePattern)) columns.Add(new PseudoColumnSetting(table, column));
 			}
 			return columns;
 		}
 
 		/// <summary>Whether the pseudo columns name that column (or all with *).</summary>
-		public static bool Uo(ValueList<md> columns, string column)
+		public static bool Uo(ValueList<PseudoColumnSetting> columns, string column)
 		{
-			foreach (md entry in columns)
+			foreach (PseudoColumnSetting entry in columns)
 			{
 				if (entry.Column == "*" || StringHelper.sN(entry.Column, column)) return true;
 			}

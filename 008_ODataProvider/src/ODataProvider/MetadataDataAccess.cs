@@ -902,7 +902,7 @@ namespace ODataProvider {
 				columns.s(5, columnNameFilter, "ColumnName");
 			}
 			string connectionProperty = connection.GetConnectionProperty("PseudoColumns");
-			ValueList<md> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
+			ValueList<PseudoColumnSetting> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < columns.e(); i++)
 			{
