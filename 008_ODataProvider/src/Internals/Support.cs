@@ -27,7 +27,7 @@ namespace ODataProvider
 	}
 
 	/// <summary>The data connection's log and message texts, with their values filled in.</summary>
-	internal static class eA
+	internal static class LogMessages
 	{
 		/// <summary>The format with the values filled in.</summary>
 		public static string O(string format, params object[] values) { return values == null || values.Length == 0 ? format : string.Format(format, values); }

@@ -201,12 +201,12 @@ namespace ODataProvider
 			hideConnectionString = this.GetBoolProperty("HideConnectionStringInLog", false);
 			maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
 
-			message.vQ(eA.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
+			message.vQ(LogMessages.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
 
-			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(eA.O("Edition: [{0}].", edition));
+			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.O("Edition: [{0}].", edition));
 
 			WriteLog(message.ToString(), 1);
-			WriteLog(eA.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
+			WriteLog(LogMessages.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
 
 			if (this.GetBoolProperty("ConnectOnOpen", false))
 			{
@@ -233,7 +233,7 @@ namespace ODataProvider
 				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
 			}
 
-			WriteLog(eA.O("Closed {0} connection.", "SharePoint"), 1);
+			WriteLog(LogMessages.O("Closed {0} connection.", "SharePoint"), 1);
 
 			if (logger != null)
 			{
@@ -3640,7 +3640,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 			{
-				owner.WriteLog(eA.O("Executing catalog query."), 2);
+				owner.WriteLog(LogMessages.O("Executing catalog query."), 2);
 				long started = ArrayHelper.O();
 				EvdeFen.Sql.CatalogInfo[] catalogs;
 				long finished;
@@ -3661,9 +3661,9 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed catalog query,"),
+						LogMessages.O("Executed catalog query,"),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(catalogs == null) ? 0 : catalogs.Length,
 							finished - started
@@ -3674,9 +3674,9 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed catalog query,"),
+						LogMessages.O("Executed catalog query,"),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3689,7 +3689,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
 			{
-				owner.WriteLog(eA.O("Executing schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing schema query: [{0}].", new object[1]
 				{
 					(catalog == null) ? "<NULL>" : catalog
 				}), 2);
@@ -3739,12 +3739,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.O("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(schemas == null) ? 0 : schemas.Length,
 							finished - started
@@ -3755,12 +3755,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.O("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3773,7 +3773,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3786,12 +3786,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3802,12 +3802,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3820,7 +3820,7 @@ namespace ODataProvider
 
 			public TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes)
 			{
-				owner.WriteLog(eA.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3833,12 +3833,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3849,12 +3849,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3867,7 +3867,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetViews(string catalog, string schema, string view)
 			{
-				owner.WriteLog(eA.O("Executing view schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing view schema query: [{0}].", new object[1]
 				{
 					(view == null) ? "<NULL>" : view
 				}), 2);
@@ -3885,12 +3885,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.O("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(views == null) ? 0 : views.Length,
 							finished - started
@@ -3901,12 +3901,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.O("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3919,7 +3919,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing column schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing column schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3994,12 +3994,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.O("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(columns == null) ? 0 : columns.Length,
 							finished - started
@@ -4010,12 +4010,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.O("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4028,7 +4028,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpInfo[] GetProcedures(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(eA.O("Executing procedure schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.O("Executing procedure schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4080,12 +4080,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(procedures == null) ? 0 : procedures.Length,
 							finished - started
@@ -4096,12 +4096,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4114,7 +4114,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(eA.O("Executing procedure parameters schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.O("Executing procedure parameters schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4168,12 +4168,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(parameters == null) ? 0 : parameters.Length,
 							finished - started
@@ -4184,12 +4184,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4202,7 +4202,7 @@ namespace ODataProvider
 
 			public override IndexInfo[] GetIndexes(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing indexes schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing indexes schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -4256,12 +4256,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(indexes == null) ? 0 : indexes.Length,
 							finished - started
@@ -4272,12 +4272,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
