@@ -10,7 +10,7 @@ namespace ODataProvider
 	/// connection's schema, and the connection's options are those of that schema, else the
 	/// provider's (ConfigAccess.v).
 	/// </summary>
-	internal abstract class Nj : IProviderOptionsExtension, ISupportConnection
+	internal abstract class ProviderOptionsExtension : IProviderOptionsExtension, ISupportConnection
 	{
 		private readonly Dictionary<string, DbOptionBuilder> schemas = new Dictionary<string, DbOptionBuilder>(StringComparer.OrdinalIgnoreCase);
 		private IDataConnection connection;

@@ -1,5 +1,5 @@
 namespace ODataProvider {
-  internal class RestProviderOptions : Nj {
+  internal class RestProviderOptions : ProviderOptionsExtension {
     /// <summary>
     /// Registers the "rest" provider with its metadata collections, its query evaluator and OAuth
     /// options.
