@@ -8,11 +8,11 @@ namespace ODataProvider
 	/// "_connection", the settings of the connection the operation runs on; other names are the
 	/// items set in the context under that name, or null.
 	/// </summary>
-	internal sealed class CPI
+	internal sealed class ScriptLanguageService
 	{
 		private readonly CommandArguments args;
 
-		public CPI(CommandArguments args) { this.args = args; }
+		public ScriptLanguageService(CommandArguments args) { this.args = args; }
 
 		/// <summary>The script variable of the name, or null.</summary>
 		public BuilderState Qv(string name)

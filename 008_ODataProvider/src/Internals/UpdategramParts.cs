@@ -305,7 +305,7 @@ namespace ODataProvider
 		{
 			object service = this.GetContextProperty(name);
 			if (service == null && string.Equals(name, "file.service", StringComparison.OrdinalIgnoreCase)) service = new FileService();
-			if (service == null && string.Equals(name, "language.service", StringComparison.OrdinalIgnoreCase)) service = new CPI(this);
+			if (service == null && string.Equals(name, "language.service", StringComparison.OrdinalIgnoreCase)) service = new ScriptLanguageService(this);
 			return service;
 		}
 
