@@ -83,7 +83,7 @@ namespace SharePoint.Tests
             request.lJ("application/json");
             HttpRequestHandler handler = new HttpRequestHandler(request);
             handler.SetRequestBody("{\"Title\":\"a b\"}");
-            byte[] body = new Cr().h(handler, "post");
+            byte[] body = new HttpExecutor().h(handler, "post");
 
             Assert.Equal("POST", lastMethod);
             Assert.Equal("application/json", lastContentType);
@@ -99,7 +99,7 @@ namespace SharePoint.Tests
         public void AnErrorStatusGivesTheServersMessage()
         {
             HttpRequestHandler handler = new HttpRequestHandler(Request("_api/web/lists/GetByTitle('Nope')"));
-            CompileException error = Assert.ThrowsAny<CompileException>(() => new Cr().h(handler, "get"));
+            CompileException error = Assert.ThrowsAny<CompileException>(() => new HttpExecutor().h(handler, "get"));
             Assert.Equal("404", error.G());
             Assert.Equal("List 'Nope' does not exist.", error.Message);
         }

@@ -1070,11 +1070,6 @@ namespace ODataProvider
 
 namespace ODataProvider
 {
-	/// <summary>Runs a request handler with a method and keeps the body of the response (HttpExecutor; HttpRequestExecutor calls it Cr).</summary>
-	internal sealed class Cr : HttpExecutor
-	{
-	}
-
 	/// <summary>Runs a request handler with a method and keeps the body of the response.</summary>
 	internal class HttpExecutor : IHeaderSink, IBodySink
 	{

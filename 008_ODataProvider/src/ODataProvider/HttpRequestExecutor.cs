@@ -36,7 +36,7 @@ namespace ODataProvider{
 		public byte[] ExecuteRawRequest(CommandArguments a, string b, string d)
 		{
 			CreateHandler(a, b);
-			byte[] result = new Cr().h(this.handler, d);
+			byte[] result = new HttpExecutor().h(this.handler, d);
 			return result;
 		}
 
