@@ -124,7 +124,7 @@ namespace ODataProvider
 			}
 		}
 
-		/// <summary>The type code of the current element's value (Cqt: 1 object, 2 array, 3 string, 4 number, 5 null, 6 boolean).</summary>
+		/// <summary>The type code of the current element's value (JsonValueType: 1 object, 2 array, 3 string, 4 number, 5 null, 6 boolean).</summary>
 		public int b() { return this.current.Type; }
 
 		/// <summary>The path of the current element.</summary>
@@ -235,10 +235,10 @@ namespace ODataProvider
 namespace ODataProvider
 {
 	/// <summary>The type codes of JSON values the cursor gives (b).</summary>
-	internal static class Cqt
+	internal static class JsonValueType
 	{
 		/// <summary>null.</summary>
-		public const int Hm = 5;
+		public const int Null = 5;
 	}
 
 	/// <summary>The states of the elements open while a document is read: l pushes, V reads the top, a pops, Y counts.</summary>

@@ -57,7 +57,7 @@ if(!ar){
 				ar = ad.R(ah);
 				if(ar){
 					ad.Y(ah);
-					string ag = ad.b() == Cqt.Hm ? null : StringHelper.sL(ad.x(), true);
+					string ag = ad.b() == JsonValueType.Null ? null : StringHelper.sL(ad.x(), true);
 					ar = StringHelper.GD(ag);
 					if(!ar){
 						ar = aa.X() > 0;
