@@ -374,14 +374,6 @@ namespace ODataProvider
 		}
 	}
 
-	/// <summary>The row under the name the join and DISTINCT code make it by.</summary>
-	internal class CGt : RowBase
-	{
-		public CGt(int size) : base(size)
-		{
-		}
-	}
-
 	/// <summary>
 	/// Values made for a column type: q the NULL of a type, h a value converted to a type and
 	/// scale (so the two sides of a join key compare alike).

@@ -12,7 +12,7 @@ namespace ODataProvider
 	internal class DistinctExpression : WrappedExpression
 	{
 		private static CriteriaValue DuplicateResult = CriteriaOutcome.X;
-		private static EvalContext DefaultGroup = new CGt(0);
+		private static EvalContext DefaultGroup = new RowBase(0);
 		private StringDictionary<int, StringDictionary<object, object>> seenByGroup = new StringDictionary<int, StringDictionary<object, object>>();
 		public DistinctExpression(EvdeFen.Sql.SqlFormulaColumn column, ConditionNode child) : base("DISTINCT", child) {
 			this.CL(column);

@@ -69,7 +69,7 @@ namespace ODataProvider {
             base.Clear();
         }
 
-        private sealed class RowSequence : CGt, IRowCollection {
+        private sealed class RowSequence : RowBase, IRowCollection {
             private int index;
             private ValueList<EvalContext> rows = new ValueList<EvalContext>();
 
@@ -154,7 +154,7 @@ namespace ODataProvider {
             }
 
             private EvalContext CreateEmptyRow(ColumnInfo[] meta) {
-                EvalContext outers = new CGt(0);
+                EvalContext outers = new RowBase(0);
                 foreach (ColumnInfo temp_ci in meta) {
                     CriteriaValue obj = CGQ.q(temp_ci.GetDataType());
                     outers.CR(obj);
