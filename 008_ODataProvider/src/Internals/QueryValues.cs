@@ -378,7 +378,7 @@ namespace ODataProvider
 	/// Values made for a column type: q the NULL of a type, h a value converted to a type and
 	/// scale (so the two sides of a join key compare alike).
 	/// </summary>
-	internal static class CGQ
+	internal static class TypedValues
 	{
 		public static CriteriaValue q(int dataType) { return new EvaluatedResult(null, dataType); }
 

@@ -70,7 +70,7 @@ namespace ODataProvider {
         }
 
         public int Cg() {
-            int result = CGQ.aN.N.G();
+            int result = TypedValues.aN.N.G();
             return result;
         }
 

@@ -156,7 +156,7 @@ namespace ODataProvider {
             private EvalContext CreateEmptyRow(ColumnInfo[] meta) {
                 EvalContext outers = new RowBase(0);
                 foreach (ColumnInfo temp_ci in meta) {
-                    CriteriaValue obj = CGQ.q(temp_ci.GetDataType());
+                    CriteriaValue obj = TypedValues.q(temp_ci.GetDataType());
                     outers.CR(obj);
                 }
                 return outers;
@@ -172,7 +172,7 @@ namespace ODataProvider {
                         // The type arrays are still null while InitConversions builds the sample
                         // keys, so no conversion happens then.
                         if (leftTypes != null) {
-                            temp_obj = CGQ.h(temp_obj, leftTypes[j], leftScales[j]);
+                            temp_obj = TypedValues.h(temp_obj, leftTypes[j], leftScales[j]);
                             j++;
                         }
                         exp.AddValue(temp_obj);
@@ -188,7 +188,7 @@ namespace ODataProvider {
                 foreach (ConditionNode obj in keys) {
                     CriteriaValue temp_obj = obj.CD(rightKey);
                     if (rightTypes != null) {
-                        temp_obj = CGQ.h(temp_obj, rightTypes[j], rightScales[j]);
+                        temp_obj = TypedValues.h(temp_obj, rightTypes[j], rightScales[j]);
                         j++;
                     }
                     exp.AddValue(temp_obj);
