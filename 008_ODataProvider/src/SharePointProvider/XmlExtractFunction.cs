@@ -6,7 +6,7 @@ namespace SharePointProvider {
 	/// XML_EXTRACT(xml, xpath [, separator]) returns the inner text of every node the XPath
 	/// selects, joined into one string.
 	/// </summary>
-	internal class XmlExtractFunction : Pj {
+	internal class XmlExtractFunction : FunctionBase {
 		public XmlExtractFunction() : base("XML_EXTRACT", 16, 2, 3) {
 		}
 		
@@ -16,13 +16,13 @@ namespace SharePointProvider {
 				throw MZ.b("Function", MZ.h("The parameter is not a valid value.", new object[0
 					]));
 			}
-			string xml = Pj.X.ToText(objResults[0], null);
-			string xpath = Pj.X.ToText(objResults[1], null);
+			string xml = FunctionBase.X.ToText(objResults[0], null);
+			string xpath = FunctionBase.X.ToText(objResults[1], null);
 			string separator = "";
 			// The separator argument is read only when all three arguments are present. A null or
 			// empty separator keeps the comma.
 			if (objResults.Length >= this.GetMaxArgs()) {
-				separator = Pj.X.ToText(objResults[2], null);
+				separator = FunctionBase.X.ToText(objResults[2], null);
 			}
 			ValueList values = new ValueList();
 			string delimiter = ",";

@@ -65,11 +65,11 @@ namespace SharePointProvider
 	/// A function with its name, result type and argument counts: lineage A's DynamicFunction, under
 	/// the name lineage B's functions give it. X converts their argument values.
 	/// </summary>
-	internal abstract class Pj : ODataProvider.DynamicFunction
+	internal abstract class FunctionBase : ODataProvider.DynamicFunction
 	{
 		public static readonly ValueConverter X = new ValueConverter();
 
-		protected Pj(string name, int returnType, int minArgs, int maxArgs) : base(name, returnType, minArgs, maxArgs) { }
+		protected FunctionBase(string name, int returnType, int minArgs, int maxArgs) : base(name, returnType, minArgs, maxArgs) { }
 
 		/// <summary>No result binding: the value's type is the function's return type.</summary>
 		public override EvdeFen.Sql.IFunctionArg Prepare(EvdeFen.Sql.IFunctionArg[] args) { return null; }
