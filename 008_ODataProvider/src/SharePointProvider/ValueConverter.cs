@@ -153,7 +153,7 @@ namespace SharePointProvider {
 			if (value is System.DateTime) {
 				return new DateTimeParser((System.DateTime) value);
 			}
-			throw MZ.b("Function", MZ.h("It doesn't support to convert the '{0}' to '{1}'.", value.GetType
+			throw FunctionErrors.b("Function", FunctionErrors.h("It doesn't support to convert the '{0}' to '{1}'.", value.GetType
 				().ToString(), "Date"));
 		}
 		/// <summary>

@@ -13,7 +13,7 @@ namespace SharePointProvider {
 		override public System.Object Evaluate(System.Object[] objResults) {
 			this.G(objResults);
 			if (objResults[0] == null) {
-				throw MZ.b("Function", MZ.h("The parameter is not a valid value.", new object[0
+				throw FunctionErrors.b("Function", FunctionErrors.h("The parameter is not a valid value.", new object[0
 					]));
 			}
 			string xml = FunctionBase.X.ToText(objResults[0], null);
@@ -45,7 +45,7 @@ namespace SharePointProvider {
 				}
 				catch (Exception ex) {
 					// Parse and XPath errors are rethrown with the XPath appended to the message.
-					throw MZ.b("Function", MZ.h("{0}  For xpath = {1}.", CamlHelpers.Yk
+					throw FunctionErrors.b("Function", FunctionErrors.h("{0}  For xpath = {1}.", CamlHelpers.Yk
 						(ex), xpath));
 				}
 			}

@@ -79,12 +79,12 @@ namespace SharePointProvider
 		{
 			int count = args == null ? 0 : args.Length;
 			if (count < GetMinArgs() || count > GetMaxArgs())
-				throw MZ.b("Function", MZ.h("The function {0} takes {1} to {2} arguments; {3} given.", GetName(), GetMinArgs(), GetMaxArgs(), count));
+				throw FunctionErrors.b("Function", FunctionErrors.h("The function {0} takes {1} to {2} arguments; {3} given.", GetName(), GetMinArgs(), GetMaxArgs(), count));
 		}
 	}
 
 	/// <summary>The errors the functions raise: a source and a formatted message.</summary>
-	internal static class MZ
+	internal static class FunctionErrors
 	{
 		public static Exception b(string source, string message)
 		{
