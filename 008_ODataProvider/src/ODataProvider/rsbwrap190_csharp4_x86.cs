@@ -11,7 +11,7 @@ internal class HttpRequestHelper {
 	internal static string SendRequestForDomain(string user,string password,string url,string domain,BuilderState settings)
 	{
 		string cookie="";
-		HttpRequest2 request=new HttpRequest2();
+		OnlineSignIn request=new OnlineSignIn();
 		ConfigureProxy(request,settings);
 		string logFile=settings.Dk("logfile");
 		ValueList<string> sensitiveParams=null;
@@ -55,7 +55,7 @@ internal class HttpRequestHelper {
 		string result=cookie;
 		return result;
 	}
-	internal static void ConfigureProxy(HttpRequest2 request,BuilderState settings)
+	internal static void ConfigureProxy(OnlineSignIn request,BuilderState settings)
 	{
 		if(!StringHelper.GD(settings.Dk("proxy_server")))
 		{

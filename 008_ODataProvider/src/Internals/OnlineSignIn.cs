@@ -8,7 +8,7 @@ namespace ODataProvider
 	/// (FederatedLoginSession) under the names its caller uses. The proxy settings go to the
 	/// session's proxy, the certificate setting to the server certificate check.
 	/// </summary>
-	internal sealed class HttpRequest2
+	internal sealed class OnlineSignIn
 	{
 		private readonly FederatedLoginSession session = new FederatedLoginSession(null, null);
 		private WebProxy proxy;
