@@ -6,8 +6,7 @@ using System.Reflection;
 namespace ODataProvider{
 internal sealed class CryptoHelper {
 public static byte[] DeriveBytes(string source, string key) {
-byte[] result=ByteUtils.DeriveBytes(source, key);
-return result;
+return ByteUtils.DeriveBytes(source, key);
 }
 }
 [System.Reflection.DefaultMember("Item")]
@@ -16,8 +15,7 @@ private System.Text.StringBuilder builder;
 
 [System.Runtime.CompilerServices.SpecialName]
 public int GetLength() {
-int length=builder.Length;
-return length;
+return builder.Length;
 }
 [System.Runtime.CompilerServices.SpecialName]
 public void SetLength(int length) {
@@ -25,8 +23,7 @@ builder.Length=length;
 }
 [System.Runtime.CompilerServices.SpecialName]
 public char GetCharAt(int index) {
-char c=builder[index];
-return c;
+return builder[index];
 }
 
 internal TextBuffer(string text) : this() {
@@ -44,107 +41,87 @@ this.SetLength(length);
 }
 public TextBuffer Append(byte value) {
 builder.Append(value);
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer Append(object _object) {
 // A null object throws, because ToString is called on it.
-TextBuffer result=Append(_object.ToString());
-return result;
+return Append(_object.ToString());
 }
 public TextBuffer Append(TextBuffer o) {
-TextBuffer result=Append(o.GetText());
-return result;
+return Append(o.GetText());
 }
 public TextBuffer Append(byte[] b) {
-TextBuffer result=AppendBytes(b, 0, b.Length);
-return result;
+return AppendBytes(b, 0, b.Length);
 }
 public TextBuffer AppendBytes(byte[] bh, int offset, int length) {
 // Bytes are decoded with the shared encoding from ByteUtils.
 builder.Append(ByteUtils.GetEncoding().GetChars(bh, offset, length));
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer Append(string s) {
 builder.Append(s);
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer Append(char c) {
 builder.Append(c);
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer AppendChars(char[] c, int start, int length) {
 builder.Append(c, start, length);
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer RemoveRange(int start, int end) {
 // The end index is exclusive. For example, (2,5) removes 3 characters.
 builder.Remove(start, end-start);
-TextBuffer result=this;
-return result;
+return this;
 }
 public void SetCharAt(int i, char c) {
 builder[i]=c;
 }
 public byte[] ToBytes() {
-byte[] result=ByteUtils.GetBytes(GetText());
-return result;
+return ByteUtils.GetBytes(GetText());
 }
 public string GetText() {
-string result=builder.ToString();
-return result;
+return builder.ToString();
 }
 public string GetSubstring(int start, int end) {
 // The second argument reaches StringBuilder.ToString as a length, not an end index.
-string result=builder.ToString(start, end);
-return result;
+return builder.ToString(start, end);
 }
 public int FindIndex(string s) {
-int result=builder.ToString().IndexOf(s);
-return result;
+return builder.ToString().IndexOf(s);
 }
 public int FindIndexFrom(string s, int start) {
-int result=builder.ToString().IndexOf(s, start);
-return result;
+return builder.ToString().IndexOf(s, start);
 }
 public TextBuffer ReplaceRange(int start, int end, string s) {
 // An empty, reversed or out-of-range span leaves the buffer unchanged.
 if(start <= -1 || start >= end || end > builder.Length)return this;
 builder.Remove(start, end-start);
 builder.Insert(start, s);
-TextBuffer result=this;
-return result;
+return this;
 }
 public TextBuffer InsertText(int index, string s) {
 if(s == null){
 // A null string is inserted as the literal text "null".
 builder.Insert(index, "null");
-TextBuffer result=this;
-return result;
+return this;
 }
 
 builder.Insert(index, s);
-TextBuffer result1=this;
-return result1;
+return this;
 }
 public TextBuffer InsertChars(int index, params char[] c) {
 builder.Insert(index, c);
-TextBuffer result=this;
-return result;
+return this;
 }
 }
 internal sealed class StreamBuffer : ByteStream {
 public long GetStreamLength(){
-long length=stream.Length;
-return length;
+return stream.Length;
 }
 public byte[] ToBytes(){
-byte[] bytes=ToArray();
-return bytes;
+return ToArray();
 }
 public void Reset(){
 // Position is reset as well as length, so later writes start at byte 0.
@@ -203,8 +180,7 @@ if(hs == IntPtr.Zero){
 string s="Cannot open certificate store: "+nsoftware.Sys.Internal.Public.NSSystem.FormatLastError();
 throw new DirectoryException(271, s);
 }
-IntPtr result=hs;
-return result;
+return hs;
 }
 }
 internal sealed class CryptoProviderHandle {
@@ -225,8 +201,7 @@ keyHandle=System.IntPtr.Zero;
 Release();
 }
 internal System.IntPtr GetHandle() {
-System.IntPtr result=providerHandle;
-return result;
+return providerHandle;
 }
 internal void Release() {
 // The provider is released before the key is destroyed.
@@ -363,19 +338,16 @@ private string idcrlRootDomain="";
 private string idcrlPolicy="";
 
 public string GetApplicationUrn() {
-string result=applicationUrn;
-return result;
+return applicationUrn;
 }
 public void SetApplicationUrn(string Value) {
 applicationUrn=Value;
 }
 public int GetAuthState() {
-int result=authState;
-return result;
+return authState;
 }
 public int GetRealmType() {
-int result=realmType;
-return result;
+return realmType;
 }
 public void SetRealmType(int Value) {
 realmType=Value;
@@ -409,26 +381,22 @@ break;
 }
 }
 public string GetStsUrl() {
-string result=stsUrl;
-return result;
+return stsUrl;
 }
 public void SetStsUrl(string Value) {
 stsUrl=Value;
 }
 public string GetLoginEndpoint() {
-string result=loginEndpoint;
-return result;
+return loginEndpoint;
 }
 public void SetLoginEndpoint(string Value) {
 loginEndpoint=Value;
 }
 public string GetRealmEndpoint() {
-string result=realmEndpoint;
-return result;
+return realmEndpoint;
 }
 public string GetUserRealm() {
-string result=userRealm;
-return result;
+return userRealm;
 }
 public void SetUserRealm(string Value) {
 userRealm=Value;
@@ -479,8 +447,7 @@ else encryptedAssertionXPath=args.GetValue();
 }else return base.GetOption(args);return "";
 }
 public string GetSecurityToken() {
-string result=this.securityToken;
-return result;
+return this.securityToken;
 }
 
 public void SetSecurityToken(string Value) {
@@ -516,8 +483,7 @@ ReadIdcrlParameters(serviceUrn);
 string sRequestBody=WsTrustMessages.BuildServiceTokenRequest(arrDate, securityToken, CreateMessageId(), (ByteUtils.IsNullOrEmpty(idcrlRootDomain)?serviceUrn:idcrlRootDomain), tokenStsUrl, (ByteUtils.IsNullOrEmpty(idcrlPolicy)?"MBI":idcrlPolicy));
 sResponse=PostRequest(tokenStsUrl, sRequestBody, "");
 }
-string decryptSecurityToken=ExtractSecurityToken(sResponse);
-return decryptSecurityToken;
+return ExtractSecurityToken(sResponse);
 }
 private void ReadIdcrlParameters(string concentUri) {
 try{
@@ -618,8 +584,7 @@ result=this.GetCookie(0).ToString();
 this.LogRequest();
 this.LogResponse();
 }
-string endpointComponent=result;
-return endpointComponent;
+return result;
 }
 private string GetServiceUrn() {
 string appServerIdentifier;
@@ -725,8 +690,7 @@ throw new DirectoryException(sMessage);
 }
 }
 private static string CreateMessageId() {
-string result=ByteUtils.NewGuid();
-return result;
+return ByteUtils.NewGuid();
 }
 private void ResetLogs() {
 rawRequest=new TextBuffer();
