@@ -61,8 +61,7 @@ internal class OAuthClient
     }
     public string ClientId()
     {
-        string result = this.clientId;
-        return result;
+        return this.clientId;
     }
 
     public void ClientId(string value)
@@ -72,8 +71,7 @@ internal class OAuthClient
 
     public string ClientSecret()
     {
-        string result = clientSecret;
-        return result;
+        return clientSecret;
     }
 
     public void ClientSecret(string value)
@@ -83,38 +81,32 @@ internal class OAuthClient
 
     public EventQueue GetParameters()
     {
-        EventQueue result = this.parameters;
-        return result;
+        return this.parameters;
     }
 
     public int GetParameterCount()
     {
-        int result = this.parameters.F();
-        return result;
+        return this.parameters.F();
     }
 
     public string GetParameterName(int index)
     {
-        string result = ((TokenPair)this.parameters.vS(index)).GetToken();
-        return result;
+        return ((TokenPair)this.parameters.vS(index)).GetToken();
     }
 
     public string GetParameterValue(int index)
     {
-        string result = ((TokenPair)this.parameters.vS(index)).GetSecret();
-        return result;
+        return ((TokenPair)this.parameters.vS(index)).GetSecret();
     }
 
     public string LastResponse()
     {
-        string result = lastResponse;
-        return result;
+        return lastResponse;
     }
 
     public string LastRequestBody()
     {
-        string result = lastRequestBody;
-        return result;
+        return lastRequestBody;
     }
 
     public string SignatureMethodName()
@@ -163,8 +155,7 @@ internal class OAuthClient
 
     public byte[] RsaKey()
     {
-        byte[] result = rsaKey;
-        return result;
+        return rsaKey;
     }
 
     public void RsaKey(byte[] value)
@@ -174,8 +165,7 @@ internal class OAuthClient
 
     public string PendingSignatureName()
     {
-        string result = pendingSignatureName;
-        return result;
+        return pendingSignatureName;
     }
 
     public void PendingSignatureName(string value)
@@ -185,8 +175,7 @@ internal class OAuthClient
 
     public string PendingSignatureKey()
     {
-        string result = pendingSignatureKey;
-        return result;
+        return pendingSignatureKey;
     }
 
     public void PendingSignatureKey(string value)
@@ -196,8 +185,7 @@ internal class OAuthClient
 
     public string PendingSignatureValue()
     {
-        string result = pendingSignatureValue;
-        return result;
+        return pendingSignatureValue;
     }
 
     public void PendingSignatureValue(string value)
@@ -207,8 +195,7 @@ internal class OAuthClient
 
     public string SignedParameterNames()
     {
-        string result = signedParameterNames;
-        return result;
+        return signedParameterNames;
     }
 
     public void SignedParameterNames(string value)
@@ -218,8 +205,7 @@ internal class OAuthClient
 
     public string AccessToken()
     {
-        string result = accessToken;
-        return result;
+        return accessToken;
     }
 
     public void AccessToken(string value)
@@ -229,8 +215,7 @@ internal class OAuthClient
 
     public string TokenSecret()
     {
-        string result = tokenSecret;
-        return result;
+        return tokenSecret;
     }
 
     public void TokenSecret(string value)
@@ -376,14 +361,12 @@ internal class OAuthClient
 
     public long GetUnixTimestamp()
     {
-        long result = (long)(System.DateTime.UtcNow - new System.DateTime(1970, 1, 1)).TotalSeconds;
-        return result;
+        return (long)(System.DateTime.UtcNow - new System.DateTime(1970, 1, 1)).TotalSeconds;
     }
 
     public string BuildRequestUrl(string method, string url)
     {
-        string result = this.BuildSignatureBase(method, url);
-        return result;
+        return this.BuildSignatureBase(method, url);
     }
 
     private void ResetState()
@@ -1413,8 +1396,7 @@ internal class OAuthClient
             }
         }
 
-        string result = builder.ToString();
-        return result;
+        return builder.ToString();
     }
 
     public void RequestRequestToken(string url)
