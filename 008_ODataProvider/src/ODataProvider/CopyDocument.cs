@@ -129,8 +129,7 @@ namespace ODataProvider
         }
         private static string GetCurrentTempDirectory()
         {
-                string path = System.IO.Path.GetTempPath();
-            return path;
+            return System.IO.Path.GetTempPath();
         }
 
         public string GetDescription()
