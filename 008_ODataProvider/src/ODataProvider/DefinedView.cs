@@ -31,8 +31,7 @@ namespace ODataProvider {
 
         public override string[] GetNames(string kind) {
             EnsureLoaded();
-            string[] names = viewNames;
-            return names;
+            return viewNames;
         }
 
         public override ColumnInfo[] GetColumnsFor(string name) {
@@ -68,8 +67,7 @@ namespace ODataProvider {
             EnsureLoaded();
             int index = StringHelper.IndexOfIgnoreCase(viewNames, table.GetName());
             if (index < 0) {
-                var unchanged = table;
-                return unchanged;
+                return table;
             }
 
             string query = viewQueries[index];
@@ -133,8 +131,7 @@ namespace ODataProvider {
                 throw new CompileException("ViewDefinition", "The view query must be a select query. Query:" + parser.GetOriginal() + ". ");
             }
 
-            SqlParser result = parser;
-            return result;
+            return parser;
         }
 
         /// <summary>
