@@ -13,33 +13,27 @@ namespace ODataProvider
 		}
 		public string ReadFirstText()
 		{
-			string c = firstText.l();
-			return c;
+			return firstText.l();
 		}
 		public string ReadSecondText()
 		{
-			string c = secondText.l();
-			return c;
+			return secondText.l();
 		}
 		public string ReadThirdText()
 		{
-			string c = thirdText.l();
-			return c;
+			return thirdText.l();
 		}
 		public string ReadFourthText()
 		{
-			string c = fourthText.l();
-			return c;
+			return fourthText.l();
 		}
 		public string ReadFifthText()
 		{
-			string c = fifthText.l();
-			return c;
+			return fifthText.l();
 		}
 		public int ReadIndex()
 		{
-			int c = index;
-			return c;
+			return index;
 		}
 		public void WriteFirstText(string c)
 		{
@@ -85,23 +79,19 @@ namespace ODataProvider
 		}
 		public int CountFields()
 		{
-			int c = names.G();
-			return c;
+			return names.G();
 		}
 		public string GetName()
 		{
-			string c = names.K(cursor);
-			return c;
+			return names.K(cursor);
 		}
 		public string GetValue()
 		{
-			string c = this.values.K(cursor);
-			return c;
+			return this.values.K(cursor);
 		}
 		public string GetAlias()
 		{
-			string c = aliases.K(cursor);
-			return c;
+			return aliases.K(cursor);
 		}
 		public void ResizeLists(int c)
 		{
@@ -132,8 +122,7 @@ namespace ODataProvider
 		private StringList aliases = new StringList();
 		public object Clone()
 		{
-			object c = this.MemberwiseClone();
-			return c;
+			return this.MemberwiseClone();
 		}
 	}
 }
