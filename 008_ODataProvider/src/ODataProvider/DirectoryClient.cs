@@ -156,20 +156,17 @@ namespace ODataProvider
 
 		public ObjectList2 GetGroupList()
 		{
-			ObjectList2 result=groups;
-			return result;
+			return groups;
 		}
 
 		public ObjectList2 GetRequest()
 		{
-			ObjectList2 result=roles;
-			return result;
+			return roles;
 		}
 
 		public ObjectList2 GetSiteUrl()
 		{
-			ObjectList2 result=users;
-			return result;
+			return users;
 		}
 
 		/// <summary>
@@ -1379,8 +1376,7 @@ namespace ODataProvider
 
 		public int Count()
 		{
-			int count=names.G();
-			return count;
+			return names.G();
 		}
 
 		public void Clear()
