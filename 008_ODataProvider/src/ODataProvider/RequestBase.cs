@@ -250,84 +250,73 @@ internal abstract class RequestBase : ProtocolBase
 		{
 			Method = "get";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Get(string url)
 		{
 			Url = url;
 			Method = "get";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Post()
 		{
 			Method = "post";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Post(string url)
 		{
 			Url = url;
 			Method = "post";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Put()
 		{
 			Method = "put";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Put(string url)
 		{
 			Url = url;
 			Method = "put";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Delete()
 		{
 			Method = "delete";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Delete(string url)
 		{
 			Url = url;
 			Method = "delete";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Head()
 		{
 			Method = "head";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Head(string url)
 		{
 			Url = url;
 			Method = "head";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public string Upload(string url)
 		{
 			Url = url;
 			Method = "upload";
 			this.PrepareRequest();
-			string response = ReadText();
-			return response;
+			return ReadText();
 		}
 		public void Reset()
 		{
@@ -340,28 +329,23 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public NameValueStore GetResponseHeaders()
 		{
-			NameValueStore value = ResponseHeaders;
-			return value;
+			return ResponseHeaders;
 		}
 		public NameValueStore GetExtraHeaders()
 		{
-			NameValueStore value = ExtraHeaders;
-			return value;
+			return ExtraHeaders;
 		}
 		public string GetAccept()
 		{
-			string value = Accept;
-			return value;
+			return Accept;
 		}
 		public string GetAcceptLanguage()
 		{
-			string value = AcceptLanguage;
-			return value;
+			return AcceptLanguage;
 		}
 		public string GetHttpVersion()
 		{
-			string value = HttpVersion;
-			return value;
+			return HttpVersion;
 		}
 		public void SetHttpVersion(string value)
 		{
@@ -384,8 +368,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetUrl()
 		{
-			string value = Url;
-			return value;
+			return Url;
 		}
 		public void SetUrl(string value)
 		{
@@ -397,13 +380,11 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public NameValueStore GetHeaders()
 		{
-			NameValueStore value = Headers;
-			return value;
+			return Headers;
 		}
 		public string GetUser()
 		{
-			string value = User;
-			return value;
+			return User;
 		}
 		public void SetUser(string value)
 		{
@@ -411,8 +392,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetPassword()
 		{
-			string value = Password;
-			return value;
+			return Password;
 		}
 		public void SetPassword(string value)
 		{
@@ -420,8 +400,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetDefaultValue()
 		{
-			string value = DefaultValue;
-			return value;
+			return DefaultValue;
 		}
 		public void SetDefaultValue(string value)
 		{
@@ -429,8 +408,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxyServer()
 		{
-			string value = ProxyServer;
-			return value;
+			return ProxyServer;
 		}
 		public void SetProxyServer(string value)
 		{
@@ -442,8 +420,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public int GetProxyPort()
 		{
-			int value = this.ProxyPort;
-			return value;
+			return this.ProxyPort;
 		}
 		public void SetProxyUser(string value)
 		{
@@ -451,8 +428,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxyUser()
 		{
-			string value = ProxyUser;
-			return value;
+			return ProxyUser;
 		}
 		public void SetProxyPassword(string value)
 		{
@@ -460,8 +436,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxyPassword()
 		{
-			string value = ProxyPassword;
-			return value;
+			return ProxyPassword;
 		}
 		public void SetProxyDefault(string value)
 		{
@@ -469,8 +444,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxyDefault()
 		{
-			string value = ProxyDefault;
-			return value;
+			return ProxyDefault;
 		}
 		public void SetProxyAuthToken(string value)
 		{
@@ -478,8 +452,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxyAuthToken()
 		{
-			string value = ProxyAuthToken;
-			return value;
+			return ProxyAuthToken;
 		}
 		public void SetProxySslType(string value)
 		{
@@ -487,8 +460,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetProxySslType()
 		{
-			string value = ProxySslType;
-			return value;
+			return ProxySslType;
 		}
 		public void SetFirewallServer(string value)
 		{
@@ -496,8 +468,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetFirewallServer()
 		{
-			string value = FirewallServer;
-			return value;
+			return FirewallServer;
 		}
 		public void SetFirewallPort(int value)
 		{
@@ -505,8 +476,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public int GetFirewallPort()
 		{
-			int value = FirewallPort;
-			return value;
+			return FirewallPort;
 		}
 		public void SetFirewallUser(string value)
 		{
@@ -514,8 +484,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetFirewallUser()
 		{
-			string value = FirewallUser;
-			return value;
+			return FirewallUser;
 		}
 		public void SetFirewallPassword(string value)
 		{
@@ -523,13 +492,11 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetFirewallPassword()
 		{
-			string value = FirewallPassword;
-			return value;
+			return FirewallPassword;
 		}
 		public string GetFirewallType()
 		{
-			string value = FirewallType;
-			return value;
+			return FirewallType;
 		}
 		public void SetFirewallType(string value)
 		{
@@ -537,8 +504,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public NameValueStore GetCookies()
 		{
-			NameValueStore value = this.Cookies;
-			return value;
+			return this.Cookies;
 		}
 		public void SetCookies(NameValueStore value)
 		{
@@ -550,8 +516,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public int GetTimeout()
 		{
-			int value = this.Timeout;
-			return value;
+			return this.Timeout;
 		}
 		public void SetTimeout(int value)
 		{
@@ -559,8 +524,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetContentType()
 		{
-			string value = ContentType;
-			return value;
+			return ContentType;
 		}
 		public void SetContentType(string value)
 		{
@@ -568,8 +532,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetData()
 		{
-			string value = Data;
-			return value;
+			return Data;
 		}
 		public void SetData(string value)
 		{
@@ -608,13 +571,11 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetIfModifiedSince()
 		{
-			string value = IfModifiedSince;
-			return value;
+			return IfModifiedSince;
 		}
 		public bool GetFollowRedirects()
 		{
-			bool value = FollowRedirects;
-			return value;
+			return FollowRedirects;
 		}
 		public void SetFollowRedirects(bool value)
 		{
@@ -622,8 +583,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public string GetReferer()
 		{
-			string value = Referer;
-			return value;
+			return Referer;
 		}
 		public void SetReferer(string value)
 		{
