@@ -216,8 +216,7 @@ if(ar){
 	ap.O(ab);
 	throw ap;
 }
-string aq = ao;
-return aq;
+return ao;
 }
 private string[] attributeNames = null;
 protected internal DocumentMapper() {
@@ -246,8 +245,7 @@ public DocumentMapper(CommandArguments d, string g){
 private EventQueue ExpandPaths(EventQueue d, string g){
 	bool ag = !g.Equals("");
 	if(!ag){
-		EventQueue af = d;
-		return af;
+		return d;
 	}
 	bool k = false;
 	for(int n = 0; n < d.F(); n++){
@@ -310,8 +308,7 @@ private EventQueue ExpandPaths(EventQueue d, string g){
 			}
 		}
 	}
-	EventQueue result = ac;
-	return result;
+	return ac;
 }
 /// <summary>
 /// Splits d on "/" and expands from "/" one segment at a time, turning a pattern into concrete
@@ -324,8 +321,7 @@ private EventQueue ResolvePaths(string d){
 	for(int n = 0; n < g.Length; n++){
 		k = ExpandPaths(k, g[n]);
 	}
-	EventQueue p = k;
-	return p;
+	return k;
 }
 /// <summary>
 /// Lists the child paths of d, numbering repeated names per parent, for example "x[1]" and "x[2]".
@@ -339,8 +335,7 @@ public EventQueue ResolveChildPaths(string d, string g){
 	if(!aj){
 		MoveTo(d);
 		n.Add(GetCurrentText());
-		EventQueue ah = n;
-		return ah;
+		return n;
 	}
 	aj = p != null;
 	if(!aj){
@@ -391,8 +386,7 @@ public EventQueue ResolveChildPaths(string d, string g){
 			}
 		}
 	}
-	EventQueue result = n;
-	return result;
+	return n;
 }
 /// <summary>
 /// True only when the last segment ends in "[n]" with an integer n, as in "/a/b[3]". "/a/b[x]" and
@@ -408,8 +402,7 @@ public bool IsIndexedSegment(string d){
 	int n = k.IndexOf('[');
 	aj = n > -1 && k.EndsWith("]") && k.Length > 2;
 	if(!aj){
-		bool x = g;
-		return x;
+		return g;
 	}
 	string p = TextHelper.a(k, n + 1, k.Length - 1);
 	bool q = true;
@@ -424,8 +417,7 @@ public bool IsIndexedSegment(string d){
 	if(!aj){
 		g = true;
 	}
-	bool result = g;
-	return result;
+	return g;
 }
 /// <summary>
 /// Builds one record per path matching d. The path itself is stored under "rss:title". A record
@@ -517,8 +509,7 @@ public EventQueue ReadRecords(string d){
 	catch (System.Exception) 
 	{
 	}
-	EventQueue af = g;
-	return af;
+	return g;
 }
 /// <summary>
 /// Walks child nodes recursively, naming leaf columns by their ancestor names joined with "_", as
@@ -754,8 +745,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 			}
 		}
 	}
-	bool au = aa;
-	return au;
+	return aa;
 }
 /// <summary>
 /// Expects exactly one "=". "DefaultOutputAll" is handled here, falling back to false on a parse
@@ -785,12 +775,10 @@ public void SetConfig(string d){
 /// Default output applies only when no attribute columns are configured.
 /// </summary>
 public bool UseDefaultOutput(){
-	bool d = this.defaultOutputAll && (this.attributeNames == null || this.attributeNames.Length == 0);
-	return d;
+	return this.defaultOutputAll && (this.attributeNames == null || this.attributeNames.Length == 0);
 }
 private string TrimLeadingMarker(string d){
-	string g = d.StartsWith("@") || d.StartsWith("/") ? TextHelper.a(d, 1) : d;
-	return g;
+	return d.StartsWith("@") || d.StartsWith("/") ? TextHelper.a(d, 1) : d;
 }
 /// <summary>
 /// Strips namespace prefixes from each "_" part, so "a:b_c:d" becomes "b_d". A case-insensitive
@@ -799,8 +787,7 @@ private string TrimLeadingMarker(string d){
 public string MapAttributeName(CommandArguments d, string g){
 	bool ad = !(DataSource == null);
 	if(!ad){
-		string ac = g;
-		return ac;
+		return g;
 	}
 	string k = "";
 	string[] n = StringHelper.Uw(g, '_');
@@ -823,8 +810,7 @@ public string MapAttributeName(CommandArguments d, string g){
 			break;
 		}
 	}
-	string result = k;
-	return result;
+	return k;
 }
 public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
 	NameValueStore k = new NameValueStore();
@@ -836,8 +822,7 @@ public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
 			k.s(v, x);
 		}
 	}
-	NameValueStore aa = k;
-	return aa;
+	return k;
 }
 /// <summary>
 /// Joins the text of each child with a leading space. Without children the node's own value is
@@ -856,64 +841,49 @@ public string GetCombinedText(string d){
 		string q = GetNodeText();
 		g = g + " " + q;
 	}
-	string v = g;
-	return v;
+	return g;
 }
 public virtual int GetCount(){
-	int d = ((MetadataReader)Reader).GetCountB();
-	return d;
+	return ((MetadataReader)Reader).GetCountB();
 }
 public virtual string GetNameAt(int d){
-	string g = ((MetadataReader)Reader).GetNameB(d);
-	return g;
+	return ((MetadataReader)Reader).GetNameB(d);
 }
 public virtual string GetValueAt(int d){
-	string g = ((MetadataReader)Reader).GetValueB(d);
-	return g;
+	return ((MetadataReader)Reader).GetValueB(d);
 }
 public virtual string GetTypeAt(int d){
-	string g = ((MetadataReader)Reader).GetTypeB(d);
-	return g;
+	return ((MetadataReader)Reader).GetTypeB(d);
 }
 public virtual string GetRawValueAt(int d){
-	string g = ((MetadataReader)Reader).GetDescriptionB(d);
-	return g;
+	return ((MetadataReader)Reader).GetDescriptionB(d);
 }
 public virtual int GetLength(){
-	int d = ((MetadataReader)Reader).GetCountC();
-	return d;
+	return ((MetadataReader)Reader).GetCountC();
 }
 public virtual string GetPrefixAt(int d){
-	string g = ((MetadataReader)Reader).GetNameC(d);
-	return g;
+	return ((MetadataReader)Reader).GetNameC(d);
 }
 public virtual string GetNamespaceAt(int d){
-	string g = ((MetadataReader)Reader).GetValueC(d);
-	return g;
+	return ((MetadataReader)Reader).GetValueC(d);
 }
 public virtual string GetLocalNameAt(int d){
-	string g = ((MetadataReader)Reader).GetTypeC(d);
-	return g;
+	return ((MetadataReader)Reader).GetTypeC(d);
 }
 public virtual string GetKeyAt(int d){
-	string g = ((MetadataReader)Reader).GetDescriptionC(d);
-	return g;
+	return ((MetadataReader)Reader).GetDescriptionC(d);
 }
 public virtual string GetCurrentName(){
-	string d = ((MetadataReader)Reader).GetStringH();
-	return d;
+	return ((MetadataReader)Reader).GetStringH();
 }
 public virtual string GetCurrentPath(){
-	string d = ((MetadataReader)Reader).GetStringM();
-	return d;
+	return ((MetadataReader)Reader).GetStringM();
 }
 public virtual string GetCurrentNamespace(){
-	string d = ((MetadataReader)Reader).GetStringX();
-	return d;
+	return ((MetadataReader)Reader).GetStringX();
 }
 public virtual string GetCurrentText(){
-	string d = ((MetadataReader)Reader).GetStringB();
-	return d;
+	return ((MetadataReader)Reader).GetStringB();
 }
 public virtual void MoveTo(string d){
 	((MetadataReader)Reader).SetStringValue(d);
@@ -923,28 +893,22 @@ public virtual bool TestXPath(string d){
 	return g;
 }
 public virtual string GetRootName(){
-	string d = ((MetadataReader)Reader).GetStringZ();
-	return d;
+	return ((MetadataReader)Reader).GetStringZ();
 }
 public virtual string GetNodeText(){
-	string d = ((MetadataReader)Reader).GetStringJO();
-	return d;
+	return ((MetadataReader)Reader).GetStringJO();
 }
 public virtual string ReadValue(){
-	string d = ((MetadataReader)Reader).GetStringJq();
-	return d;
+	return ((MetadataReader)Reader).GetStringJq();
 }
 public virtual string GetPathAt(int d){
-	string g = ((MetadataReader)Reader).GetNameA(d);
-	return g;
+	return ((MetadataReader)Reader).GetNameA(d);
 }
 public virtual int GetDepth(){
-	int d = ((MetadataReader)Reader).GetCountA();
-	return d;
+	return ((MetadataReader)Reader).GetCountA();
 }
 public virtual string GetChildNameAt(int d){
-	string g = ((MetadataReader)Reader).GetValueA(d);
-	return g;
+	return ((MetadataReader)Reader).GetValueA(d);
 }
 public static string PathSeparator = "/";
 private bool defaultOutputAll = false;
