@@ -82,20 +82,17 @@ namespace ODataProvider {
 		
 		public string GetDateTimeFormat()
 		{
-			string format = this.dateTimeFormat;
-			return format;
+			return this.dateTimeFormat;
 		}
 		
 		public string GetDateFormat()
 		{
-			string format = this.dateFormat;
-			return format;
+			return this.dateFormat;
 		}
 		
 		public string GetDateTimeOffsetFormat()
 		{
-			string format = this.dateTimeOffsetFormat;
-			return format;
+			return this.dateTimeOffsetFormat;
 		}
 		
 		public void SetDateTimeOffsetFormat(string format)
@@ -220,15 +217,13 @@ namespace ODataProvider {
 		{
 			StringDictionary<string, ColumnMetadata> columns = new StringDictionary<string, ColumnMetadata>();
 			columns.O(column.Name, column);
-			string id = this.FormatEntityId(columns, table, version, false, null, value);
-			return id;
+			return this.FormatEntityId(columns, table, version, false, null, value);
 		}
 		
 		protected internal string FormatEntityId(StringDictionary<string, ColumnMetadata> columns, string table, double version, bool ignoreId, BuilderState row, string value)
 		{
 			TableInfo info = ColumnProvider.Y(this.Context, table, true);
-			string id = this.BuildKeyPredicate(columns, info, version, ignoreId, row, value);
-			return id;
+			return this.BuildKeyPredicate(columns, info, version, ignoreId, row, value);
 		}
 		
 		protected internal virtual string BuildKeyPredicate(StringDictionary<string, ColumnMetadata> columns, TableInfo table, double version, bool ignoreId, BuilderState row, string value)
@@ -427,8 +422,7 @@ namespace ODataProvider {
 					}
 				}
 			}
-			string predicate = builder.ToString();
-			return predicate;
+			return builder.ToString();
 		}
 		
 		private void ApplyKeyFromId(BuilderState row, CommandArguments args, string id, ColumnResolver columns)
@@ -512,8 +506,7 @@ namespace ODataProvider {
 					prefix = TextHelper.a(dataType, 0, dataType.IndexOf(".Edm."));
 				}
 			}
-			string result = prefix;
-			return result;
+			return prefix;
 		}
 		
 		protected internal virtual void WriteResponseMetadata(BuilderState row, bool remap, StringDictionary<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, StringDictionary<string, string> extras, ValueList<string> dateTimeColumns)
@@ -707,34 +700,29 @@ namespace ODataProvider {
 				}
 				url += query.ToString();
 			}
-			string result = url;
-			return result;
+			return url;
 		}
 		
 		public static string GetDataTypeName(int typeCode)
 		{
-			string name = EdmTypeMapper.MapTypeCodeToEdm(typeCode);
-			return name;
+			return EdmTypeMapper.MapTypeCodeToEdm(typeCode);
 		}
 		
 		public static string GetDataTypeLabel(int typeCode)
 		{
-			string name = EdmTypeMapper.MapTypeCodeToClrName(typeCode);
-			return name;
+			return EdmTypeMapper.MapTypeCodeToClrName(typeCode);
 		}
 		
 		protected internal string SerializeJson(StringDictionary<string, ColumnMetadata> columns, double version, string schemaNamespace, string entityName, string header, string prefix, string indent)
 		{
 			string links = this.SerializeEntries(FilterSerializableEntities(columns), "json", "  ", indent);
-			string entry = ODataFormatter.BuildJsonEntry(header, links, prefix, schemaNamespace, entityName, columns, version, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.ExcludeType, this.ConvertToTimezone, indent);
-			return entry;
+			return ODataFormatter.BuildJsonEntry(header, links, prefix, schemaNamespace, entityName, columns, version, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.ExcludeType, this.ConvertToTimezone, indent);
 		}
 		
 		protected internal string SerializeAtom(StringDictionary<string, ColumnMetadata> columns, double version, string schemaNamespace, string entityName, string header, string prefix, string indent)
 		{
 			string links = this.SerializeEntries(this.FilterSerializableEntities(columns), "application/atom+xml", "  ", indent);
-			string entry = ODataFormatter.BuildEntryXml(header, links, prefix, schemaNamespace, entityName, columns, version, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.ConvertToTimezone, indent);
-			return entry;
+			return ODataFormatter.BuildEntryXml(header, links, prefix, schemaNamespace, entityName, columns, version, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.ConvertToTimezone, indent);
 		}
 		
 		protected internal ItemCollection<ColumnMetadata> FilterSerializableEntities(StringDictionary<string, ColumnMetadata> columns)
@@ -768,8 +756,7 @@ namespace ODataProvider {
 					}
 				}
 			}
-			ItemCollection<ColumnMetadata> filtered = result;
-			return filtered;
+			return result;
 		}
 		
 		protected internal ItemCollection<ColumnMetadata> CollectNavigationColumns(ColumnResolver columns, SqlParser parser)
@@ -797,8 +784,7 @@ namespace ODataProvider {
 					result.Add(navigation);
 				}
 			}
-			ItemCollection<ColumnMetadata> navigations = result;
-			return navigations;
+			return result;
 		}
 		
 		protected internal string SerializeEntries(ItemCollection<ColumnMetadata> columns, string contentType, string indent, string baseIndent)
@@ -965,8 +951,7 @@ namespace ODataProvider {
 		
 		protected internal virtual BuilderState[] BuildBindPayload(string entitySet, ValueList<ColumnMetadata> items, double version)
 		{
-			BuilderState[] rows = this.BuildBindReferences("", entitySet, items, version);
-			return rows;
+			return this.BuildBindReferences("", entitySet, items, version);
 		}
 		
 		protected internal virtual BuilderState[] BuildBindReferences(string baseUrl, string entitySet, ValueList<ColumnMetadata> items, double version)
@@ -1285,8 +1270,7 @@ namespace ODataProvider {
 					}
 				}
 			}
-			string result = builder.ToString();
-			return result;
+			return builder.ToString();
 		}
 		
 		protected internal virtual bool HasAllKeyColumns(string tableName, BuilderState row)
@@ -1310,14 +1294,12 @@ namespace ODataProvider {
 					break;
 				}
 			}
-			bool result = complete;
-			return result;
+			return complete;
 		}
 
 		protected internal string SerializeEntity(BuilderState row, string contentType, double version, NamedText names, StringDictionary<string, ColumnMetadata> columns, StringDictionary<string, string> keys, string[] fieldNames, string prefix, string indent)
 		{
-			string entry = this.SerializeEntityPayload(row, contentType, version, names, columns, keys, fieldNames, "", prefix, indent);
-			return entry;
+			return this.SerializeEntityPayload(row, contentType, version, names, columns, keys, fieldNames, "", prefix, indent);
 		}
 		
 		protected internal string SerializeEntityPayload(BuilderState row, string contentType, double version, NamedText names, StringDictionary<string, ColumnMetadata> columns, StringDictionary<string, string> keys, string[] fieldNames, string header, string prefix, string indent)
@@ -1334,14 +1316,12 @@ namespace ODataProvider {
 			{
 				entry = this.SerializeJson(mapped, version, names.Label, names.Detail, header, prefix, indent);
 			}
-			string result = entry;
-			return result;
+			return entry;
 		}
 		
 		protected internal double GetODataVersionNumber()
 		{
-			double version = StringHelper.R(this.GetODataVersion(), 3d, CultureInfo.InvariantCulture);
-			return version;
+			return StringHelper.R(this.GetODataVersion(), 3d, CultureInfo.InvariantCulture);
 		}
 		
 		protected internal string GetContentType(TableInfo table)
@@ -1362,8 +1342,7 @@ namespace ODataProvider {
 					contentType = "application/json";
 				}
 			}
-			string result = contentType;
-			return result;
+			return contentType;
 		}
 		
 		protected internal void ExecuteInsert(CommandArguments args, StringDictionary<string, ColumnInfo> properties, ConnectionCommandBase command, string entitySetName, string url, string id, string indent)
@@ -1501,8 +1480,7 @@ namespace ODataProvider {
 					text = column.IsValueNull() || value.IsNull() ? "" : value.GetValueAsString("", this.Connection.GetSecondaryCache().O());
 				}
 			}
-			string result = text;
-			return result;
+			return text;
 		}
 		
 		protected internal void AddPropertyFields(ColumnInfo column, string value, TableInfo table, string indent, StringDictionary<string, ColumnInfo> properties)
@@ -1582,8 +1560,7 @@ namespace ODataProvider {
 					}
 				}
 			}
-			StringDictionary<string, string> result = aliases;
-			return result;
+			return aliases;
 		}
 		
 		public static bool IsRootEntity(ColumnInfo column)
@@ -1614,8 +1591,7 @@ namespace ODataProvider {
 					name = column.GetColumnName();
 				}
 			}
-			string result = name;
-			return result;
+			return name;
 		}
 		
 		protected internal static string TruncateToMaxLength(string text)
@@ -1665,8 +1641,7 @@ namespace ODataProvider {
 					}
 				}
 			}
-			bool result = missing;
-			return result;
+			return missing;
 		}
 		
 		protected internal static TableSchema ResolveEntityDefinition(MetadataCache cache, string name)
@@ -1788,8 +1763,7 @@ namespace ODataProvider {
 		
 		protected internal virtual string GetUrlPrefix()
 		{
-			string prefix = "";
-			return prefix;
+			return "";
 		}
 		
 		protected internal static void ReadSessionHeaders(bool refresh, SharePointConnection2 connection, BuilderState response)
@@ -1947,8 +1921,7 @@ namespace ODataProvider {
 		
 		protected internal virtual string EncodeEtag(string etag)
 		{
-			string result = etag;
-			return result;
+			return etag;
 		}
 		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
 		
