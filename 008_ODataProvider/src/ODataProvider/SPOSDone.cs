@@ -155,8 +155,7 @@ namespace ODataProvider
         /// </summary>
         public static System.Data.CData.SharePoint.SharePointException CreateException(int errcode)
         {
-            System.Data.CData.SharePoint.SharePointException exp = BuildException(errcode, GetErrorMessage(errcode), null);
-            return exp;
+            return BuildException(errcode, GetErrorMessage(errcode), null);
         }
 
         /// <summary>
@@ -165,8 +164,7 @@ namespace ODataProvider
         /// </summary>
         public static System.Data.CData.SharePoint.SharePointException CreateExceptionWithText(int errcode, String errmsg)
         {
-            System.Data.CData.SharePoint.SharePointException exp = BuildException(errcode, errmsg, null);
-            return exp;
+            return BuildException(errcode, errmsg, null);
         }
 
         /// <summary>
@@ -277,20 +275,17 @@ namespace ODataProvider
 
         public int GetCountA()
         {
-            int qsize = xmlParser.GetNamespaces().Count;
-            return qsize;
+            return xmlParser.GetNamespaces().Count;
         }
 
         public String GetNameA(int i)
         {
-            String strData = ((NamespaceEntry)xmlParser.GetNamespaces()[i]).GetPrefix();
-            return strData;
+            return ((NamespaceEntry)xmlParser.GetNamespaces()[i]).GetPrefix();
         }
 
         public String GetValueA(int i)
         {
-            String strData = ((NamespaceEntry)xmlParser.GetNamespaces()[i]).GetUri();
-            return strData;
+            return ((NamespaceEntry)xmlParser.GetNamespaces()[i]).GetUri();
         }
 
         public void SetOptionA(bool checkBalance)
@@ -307,20 +302,17 @@ namespace ODataProvider
 
         public int GetCountB()
         {
-            int qsize = xmlParser.GetCurrentAttributes().Count;
-            return qsize;
+            return xmlParser.GetCurrentAttributes().Count;
         }
 
         public String GetNameB(int i)
         {
-            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetName();
-            return strData;
+            return ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetName();
         }
 
         public String GetValueB(int i)
         {
-            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetValue();
-            return strData;
+            return ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetValue();
         }
 
         /// <summary>
@@ -328,68 +320,57 @@ namespace ODataProvider
         /// </summary>
         public String GetTypeB(int i)
         {
-            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetNamespace();
-            return strData;
+            return ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetNamespace();
         }
 
         public String GetDescriptionB(int i)
         {
-            String strData = ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetValue();
-            return strData;
+            return ((AttributeEntry)xmlParser.GetCurrentAttributes()[i]).GetValue();
         }
 
         public int GetCountC()
         {
-            int qsize = xmlParser.GetChildNodes().Count;
-            return qsize;
+            return xmlParser.GetChildNodes().Count;
         }
 
         public String GetNameC(int i)
         {
-            String strData = ((XmlNode)xmlParser.GetChildNodes()[i]).GetName();
-            return strData;
+            return ((XmlNode)xmlParser.GetChildNodes()[i]).GetName();
         }
 
         public String GetValueC(int i)
         {
-            String strData = ((XmlNode)xmlParser.GetChildNodes()[i]).GetValue();
-            return strData;
+            return ((XmlNode)xmlParser.GetChildNodes()[i]).GetValue();
         }
 
         public String GetTypeC(int i)
         {
-            String strData = ((XmlNode)xmlParser.GetChildNodes()[i]).GetNamespace();
-            return strData;
+            return ((XmlNode)xmlParser.GetChildNodes()[i]).GetNamespace();
         }
 
         public String GetDescriptionC(int i)
         {
-            String strData = ((XmlNode)xmlParser.GetChildNodes()[i]).GetPrefix();
-            return strData;
+            return ((XmlNode)xmlParser.GetChildNodes()[i]).GetPrefix();
         }
 
         public String GetStringH()
         {
-            String strData = xmlParser.GetNodeLocalName();
-            return strData;
+            return xmlParser.GetNodeLocalName();
         }
 
         public String GetStringM()
         {
-            String strData = xmlParser.GetNodeNamespace();
-            return strData;
+            return xmlParser.GetNodeNamespace();
         }
 
         public String GetStringX()
         {
-            String strData = xmlParser.GetParentName();
-            return strData;
+            return xmlParser.GetParentName();
         }
 
         public String GetStringB()
         {
-            String strData = xmlParser.GetLastXPathValue();
-            return strData;
+            return xmlParser.GetLastXPathValue();
         }
 
         public void SetStringValue(String xpath)
@@ -406,20 +387,17 @@ namespace ODataProvider
 
         public String GetStringZ()
         {
-            String strData = xmlParser.GetNodePrefix();
-            return strData;
+            return xmlParser.GetNodePrefix();
         }
 
         public String GetStringJO()
         {
-            String strData = xmlParser.GetNodeName();
-            return strData;
+            return xmlParser.GetNodeName();
         }
 
         public String GetStringJq()
         {
-            String strData = xmlParser.GetNodeText();
-            return strData;
+            return xmlParser.GetNodeText();
         }
 
         /// <summary>
