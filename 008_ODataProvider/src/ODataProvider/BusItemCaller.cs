@@ -338,64 +338,54 @@ namespace ODataProvider
             PropertyBag bag = new PropertyBag();
             ArgumentWrapper wrapper = new ArgumentWrapper(bag);
             wrapper.SetOutput(true);
-            BuilderState item = wrapper;
-            return item;
+            return wrapper;
         }
 
         public ExecutionContext GetContext()
         {
-            ExecutionContext result = context;
-            return result;
+            return context;
         }
 
         public BuilderState[] QueryItems(string operation, BuilderState input)
         {
             QueryCommand query = new QueryCommand(context, (string)context.ScriptStack.Peek(), operation);
-            BuilderState[] items = RunQuery(query, input, null);
-            return items;
+            return RunQuery(query, input, null);
         }
 
         public BuilderState[] QueryItemsWithFilter(string operation, BuilderState input, BuilderState filter)
         {
             QueryCommand query = new QueryCommand(context, (string)context.ScriptStack.Peek(), operation);
-            BuilderState[] items = RunQuery(query, input, filter);
-            return items;
+            return RunQuery(query, input, filter);
         }
 
         public override string GetVariable(string name)
         {
-            string value = variables.GetValue(name);
-            return value;
+            return variables.GetValue(name);
         }
 
         public override string GetVariableAt(string name, int index)
         {
-            string value = variables.GetValueAt(name, index);
-            return value;
+            return variables.GetValueAt(name, index);
         }
 
         public override int GetVariableIndex(string name)
         {
-            int index = variables.GetIndex(name);
-            return index;
+            return variables.GetIndex(name);
         }
 
         public override BuilderState GetVariables()
         {
-            BuilderState result = variables;
-            return result;
+            return variables;
         }
 
         public BuilderState GetResultItem()
         {
-            BuilderState result = resultItem;
-            return result;
+            return resultItem;
         }
 
         public override BuilderState GetWorkItem()
         {
-            BuilderState result = workItem;
-            return result;
+            return workItem;
         }
 
         public string ResolveReference(string reference)
@@ -453,14 +443,12 @@ namespace ODataProvider
 
         public object GetContextValue(string name)
         {
-            object value = context.GetValue(name);
-            return value;
+            return context.GetValue(name);
         }
 
         public override object GetContextProperty(string name)
         {
-            object value = context.GetProperty(name);
-            return value;
+            return context.GetProperty(name);
         }
 
         public override void SetContextValue(string name, object value)
@@ -471,15 +459,13 @@ namespace ODataProvider
         public BuilderState[] QueryItems(ConnectionCommandBase command, BuilderState input)
         {
             QueryCommand query = new QueryCommand(context, (string)context.ScriptStack.Peek(), command);
-            BuilderState[] items = RunQuery(query, input, null);
-            return items;
+            return RunQuery(query, input, null);
         }
 
         public BuilderState[] QueryItemsWithFilter(ConnectionCommandBase command, BuilderState input, BuilderState filter)
         {
             QueryCommand query = new QueryCommand(context, (string)context.ScriptStack.Peek(), command);
-            BuilderState[] items = RunQuery(query, input, filter);
-            return items;
+            return RunQuery(query, input, filter);
         }
 
         private BuilderState[] RunQuery(QueryCommand query, BuilderState input, BuilderState filter)
@@ -505,20 +491,17 @@ namespace ODataProvider
             {
                 items[i] = new ArgumentWrapper((PropertyBag)rows.ItemAt(i));
             }
-            BuilderState[] result = items;
-            return result;
+            return items;
         }
 
         public IItemCursor OpenCursor(ConnectionCommandBase command, BuilderState input)
         {
-            IItemCursor cursor = new ItemCursor(this, command, input);
-            return cursor;
+            return new ItemCursor(this, command, input);
         }
 
         public IItemCursor OpenCursor(string operation, BuilderState input)
         {
-            IItemCursor cursor = new ItemCursor(this, operation, input);
-            return cursor;
+            return new ItemCursor(this, operation, input);
         }
     }
 }
