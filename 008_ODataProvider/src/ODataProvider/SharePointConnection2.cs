@@ -577,8 +577,7 @@ namespace ODataProvider
 				access = cacheAccess.a(providerName, cacheProperties);
 			}
 
-			IDataAccess result = access;
-			return result;
+			return access;
 		}
 
 		public StringDictionary<string, ColumnResolver> GetStatementColumns(SqlStatement statement)
@@ -1307,8 +1306,7 @@ namespace ODataProvider
 				builder.vQ(StringHelper.Uo("{0}={1}", name, value));
 			}
 
-			string result = builder.ToString();
-			return result;
+			return builder.ToString();
 		}
 
 		public string GetDefaultLocation()
@@ -1571,8 +1569,7 @@ namespace ODataProvider
 				keywords = supported.O();
 			}
 
-			string[] result = keywords;
-			return result;
+			return keywords;
 		}
 
 		public bool IsProviderCapability(ProviderCapability capability)
@@ -1669,15 +1666,13 @@ namespace ODataProvider
 		protected internal string GetCacheCatalog()
 		{
 			string cacheCatalog = GetConnectionProperty("cachecatalog");
-			string result = StringHelper.GD(cacheCatalog) ? null : cacheCatalog;
-			return result;
+			return StringHelper.GD(cacheCatalog) ? null : cacheCatalog;
 		}
 
 		protected internal string GetCacheSchema()
 		{
 			string cacheSchema = GetConnectionProperty("cacheschema");
-			string result = StringHelper.GD(cacheSchema) ? null : cacheSchema;
-			return result;
+			return StringHelper.GD(cacheSchema) ? null : cacheSchema;
 		}
 
 		internal void ResetState()
@@ -1974,14 +1969,12 @@ namespace ODataProvider
 
 		private string GetMaxLogFileSize()
 		{
-			string maxSize = GetConnectionProperty("maxlogfilesize");
-			return maxSize;
+			return GetConnectionProperty("maxlogfilesize");
 		}
 
 		private int GetMaxLogFileCount()
 		{
-			int maxCount = GetIntProperty("maxlogfilecount", -1);
-			return maxCount;
+			return GetIntProperty("maxlogfilecount", -1);
 		}
 
 		private void LoadRuntimeSettings()
@@ -2702,8 +2695,7 @@ namespace ODataProvider
 			{
 				tables.G();
 			}
-			TableInfo[] result = tables.ToArray();
-			return result;
+			return tables.ToArray();
 		}
 
 		internal TableInfo[] ListViewInfos(string catalog, string schema, string view, ListingOptions options)
@@ -2783,8 +2775,7 @@ namespace ODataProvider
 			{
 				views.G();
 			}
-			TableInfo[] result = views.ToArray();
-			return result;
+			return views.ToArray();
 		}
 
 		internal ColumnInfo[] ListColumnInfos(string catalog, string schema, string table, ColumnQueryOptions options)
@@ -2911,8 +2902,7 @@ namespace ODataProvider
 				throw ErrorFactory2.e("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
 			}
 
-			ColumnInfo[] result = columns.W();
-			return result;
+			return columns.W();
 		}
 
 		internal EvdeFen.Sql.ForeignKeyInfo[] ListForeignKeys(string catalog, string schema, string table, int keyType)
@@ -3030,8 +3020,7 @@ namespace ODataProvider
 			{
 				((ObjectListBase<EvdeFen.Sql.SpInfo>)procedures).G();
 			}
-			EvdeFen.Sql.SpInfo[] result = procedures.GetAllProcedures();
-			return result;
+			return procedures.GetAllProcedures();
 		}
 
 		internal EvdeFen.Sql.SpParameterInfo[] ListProcedureParameterInfos(string catalog, string schema, string procedure, ProcedureParameterOptions options)
@@ -3112,8 +3101,7 @@ namespace ODataProvider
 			}
 
 			parameters.s(restrictions);
-			EvdeFen.Sql.SpParameterInfo[] result = parameters.GetParameters();
-			return result;
+			return parameters.GetParameters();
 		}
 
 		internal IndexInfo[] ListIndexInfos(string catalog, string schema, string table, IndexOptions options)
@@ -3428,8 +3416,7 @@ namespace ODataProvider
 					foreignKeys.m(ParseReferenceForeignKeys(column));
 				}
 			}
-			EvdeFen.Sql.ForeignKeyInfo[] result = foreignKeys.m();
-			return result;
+			return foreignKeys.m();
 		}
 
 		private EvdeFen.Sql.ForeignKeyInfo[] ParseReferenceForeignKeys(EvdeFen.Sql.ColumnInfo column)
@@ -3525,8 +3512,7 @@ namespace ODataProvider
 					foreignKeys.Y(new EvdeFen.Sql.ForeignKeyInfo(pkCatalog, pkSchema, pkTable, pkColumn, column.GetCatalogName(), column.GetSchemaName(), column.GetTableName(), column.GetColumnName(), primaryKeyName, foreignKeyName, (short)7));
 				}
 			}
-			EvdeFen.Sql.ForeignKeyInfo[] result = foreignKeys.m();
-			return result;
+			return foreignKeys.m();
 		}
 
 		public CacheConfig GetCacheOptions()
@@ -3556,8 +3542,7 @@ namespace ODataProvider
 				}
 			}
 
-			ColumnResolver result = new ColumnResolver((EvdeFen.Sql.ColumnInfo[])joinColumns.O());
-			return result;
+			return new ColumnResolver((EvdeFen.Sql.ColumnInfo[])joinColumns.O());
 		}
 
 		private static void SetCacheProperty(NameValueStore properties, string name, string value)
@@ -3624,8 +3609,7 @@ namespace ODataProvider
 		{
 			// Restriction kinds 2, 3, 4 and 6 cannot be pushed to the provider. They are
 			// re-applied locally to the fetched list. Only kind 1 values are sent as filters.
-			bool isPattern = restriction.w == 4 || restriction.w == 2 || restriction.w == 3 || restriction.w == 6;
-			return isPattern;
+			return restriction.w == 4 || restriction.w == 2 || restriction.w == 3 || restriction.w == 6;
 		}
 
 		internal sealed class LoggingDataAccess : ProxyIDataAccess, ITableTypeLister, IDataAccess, IRelationalDataAccess
