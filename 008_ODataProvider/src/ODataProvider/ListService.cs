@@ -39,8 +39,7 @@ namespace ODataProvider {
             this.libraryCreated.b();
             this.libraryModified.b();
             this.libraryItemCounts.b();
-            int result = 0;
-            return result;
+            return 0;
         }
         public void CreateList(string listName, string description, int templateId)
         {
@@ -383,8 +382,7 @@ namespace ODataProvider {
             }
         }
         public ObjectList2 GetCurrentNodeName() {
-            ObjectList2 result = this.fields;
-            return result;
+            return this.fields;
         }
         public void ForwardListField(string type, string name, string displayName, bool required, string columnName) {
             if(this.callback != null) {
@@ -696,36 +694,28 @@ namespace ODataProvider {
             this.enabled = false;
         }
         public string GetName() {
-            string result = this.name.l();
-            return result;
+            return this.name.l();
         }
         public string GetType() {
-            string result = this.type.l();
-            return result;
+            return this.type.l();
         }
         public string GetGroup() {
-            string result = this.group.l();
-            return result;
+            return this.group.l();
         }
         public string GetDescription() {
-            string result = this.description.l();
-            return result;
+            return this.description.l();
         }
         public string GetDefaultValue() {
-            string result = this.defaultValue.l();
-            return result;
+            return this.defaultValue.l();
         }
         public string GetValue() {
-            string result = this.value.l();
-            return result;
+            return this.value.l();
         }
         public bool IsFlagged() {
-            bool result = this.flagged;
-            return result;
+            return this.flagged;
         }
         public bool IsEnabled() {
-            bool result = this.enabled;
-            return result;
+            return this.enabled;
         }
         public void SetName(string value) {
             this.name.O(value);
@@ -765,28 +755,22 @@ namespace ODataProvider {
             this.count = 0;
         }
         public string GetName() {
-            string result = this.name.l();
-            return result;
+            return this.name.l();
         }
         public string GetPath() {
-            string result = this.path.l();
-            return result;
+            return this.path.l();
         }
         public string GetLabel() {
-            string result = this.label.l();
-            return result;
+            return this.label.l();
         }
         public string GetCategory() {
-            string result = this.category.l();
-            return result;
+            return this.category.l();
         }
         public string GetNotes() {
-            string result = this.notes.l();
-            return result;
+            return this.notes.l();
         }
         public int GetCount() {
-            int result = this.count;
-            return result;
+            return this.count;
         }
         public void SetName(string value) {
             this.name.O(value);
