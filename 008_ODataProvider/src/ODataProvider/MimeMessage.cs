@@ -79,14 +79,12 @@ namespace ODataProvider
 		
 		public  bool  GetDontFoldHeaders()
 		{
-			bool result = this.dontFoldHeaders;
-			return result;
+			return this.dontFoldHeaders;
 		}
 		
 		public  bool  GetAutoJapaneseCharset()
 		{
-			bool result = this.autoJapaneseCharset;
-			return result;
+			return this.autoJapaneseCharset;
 		}
 		public  void  SetAutoJapaneseCharset(bool value)
 		{
@@ -95,8 +93,7 @@ namespace ODataProvider
 		}
 		public  bool  GetAllowMissingBoundary()
 		{
-			bool result = this.allowMissingBoundary;
-			return result;
+			return this.allowMissingBoundary;
 		}
 		public  void  SetAllowMissingBoundary(bool value)
 		{
@@ -105,8 +102,7 @@ namespace ODataProvider
 		}
 		public  bool  GetSanitizeFilename()
 		{
-			bool result = this.sanitizeFilename;
-			return result;
+			return this.sanitizeFilename;
 		}
 		public  void  SetSanitizeFilename(bool value)
 		{
@@ -288,8 +284,7 @@ namespace ODataProvider
 		/// <summary> This method returns the maximum number of parts.</summary>
 		public  int  GetMaxParts()
 		{
-			int result = maxParts;
-			return result;
+			return maxParts;
 		}
 		
 		/// <summary> Clears the parts and creates a new root part.</summary>
@@ -321,14 +316,12 @@ namespace ODataProvider
 		/// decode and encode routines.</summary>
 		public  string  GetTempFilePath()
 		{
-			string result = tempFilePath;
-			return result;
+			return tempFilePath;
 		}
 		/// <summary> This method returns the value of the MIME boundary.</summary>
 		public  string  GetBoundary()
 		{
-			string result = rootPart.Y();
-			return result;
+			return rootPart.Y();
 		}
 		
 		/// <summary> This method sets the value of the MIME boundary.</summary>
@@ -375,8 +368,7 @@ namespace ODataProvider
 		/// <summary> This method returns the value of the content type field.</summary>
 		public  string  GetPartContentType()
 		{
-			string result = rootPart.nq();
-			return result;
+			return rootPart.nq();
 		}
 		
 		public  void  SetPartEncoding(string value)
@@ -388,8 +380,7 @@ namespace ODataProvider
 		/// <summary> This method returns whether the boundary is written without quotes.</summary>
 		public  bool  GetDontQuoteBoundary()
 		{
-			bool result = dontQuoteBoundary;
-			return result;
+			return dontQuoteBoundary;
 		}
 		
 		/// <summary> This method sets whether the boundary is written without quotes.</summary>
@@ -405,8 +396,7 @@ namespace ODataProvider
 		/// blank line before headers during a decode.</summary>
 		public  bool  GetAllowBlankLineBeforeHeaders()
 		{
-			bool result = allowBlankLineBeforeHeaders;
-			return result;
+			return allowBlankLineBeforeHeaders;
 		}
 		
 		public  void  SetAllowBlankLineBeforeHeaders(bool value)
@@ -418,8 +408,7 @@ namespace ODataProvider
 		/// <summary> This method returns the list of parts.</summary>
 		public  ObjectList2  GetParts()
 		{
-			ObjectList2 result = parts;
-			return result;
+			return parts;
 		}
 		
 		/// <summary> Method returns an element of the parts list as a MimePart.</summary>
@@ -780,8 +769,7 @@ namespace ODataProvider
 		/// MimePart with a descendant class.</summary>
 		protected internal  MimePart  CreatePart()
 		{
-			MimePart part = new MimePart(false, this);
-			return part;
+			return new MimePart(false, this);
 		}
 		
 		/// <summary>overridable method used to return a instance of MimePart.
@@ -789,8 +777,7 @@ namespace ODataProvider
 		/// MimePart with a descendant class.</summary>
 		protected internal  MimePart  CreateChildPart()
 		{
-			MimePart part = new MimePart(false, this);
-			return part;
+			return new MimePart(false, this);
 		}
 		
 		
