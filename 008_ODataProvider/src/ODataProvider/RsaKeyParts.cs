@@ -16,56 +16,47 @@ namespace ODataProvider
 
 		public byte[] GetExponent()
 		{
-			var result = GetBytes(exponent);
-			return result;
+			return GetBytes(exponent);
 		}
 
 		public byte[] GetModulus()
 		{
-			var result = GetBytes(modulus);
-			return result;
+			return GetBytes(modulus);
 		}
 
 		public byte[] GetQ()
 		{
-			var result = GetBytes(primeQ);
-			return result;
+			return GetBytes(primeQ);
 		}
 
 		public byte[] GetP()
 		{
-			var result = GetBytes(primeP);
-			return result;
+			return GetBytes(primeP);
 		}
 
 		public byte[] GetDP()
 		{
-			var result = GetBytes(exponentP);
-			return result;
+			return GetBytes(exponentP);
 		}
 
 		public byte[] GetDQ()
 		{
-			var result = GetBytes(exponentQ);
-			return result;
+			return GetBytes(exponentQ);
 		}
 
 		public byte[] GetInverseQ()
 		{
-			var result = GetBytes(inverseQ);
-			return result;
+			return GetBytes(inverseQ);
 		}
 
 		public byte[] GetD()
 		{
-			var result = GetBytes(privateExponent);
-			return result;
+			return GetBytes(privateExponent);
 		}
 
 		public int GetKeySize()
 		{
-			var result = keyFormat;
-			return result;
+			return keyFormat;
 		}
 
 		public void SetKeySize(int option)
@@ -165,16 +156,14 @@ namespace ODataProvider
 
 		private byte[] GetBytes(ByteBuffer buffer)
 		{
-			var result = buffer.m();
-			return result;
+			return buffer.m();
 		}
 
 		public override object Clone()
 		{
 			// This is a shallow copy, so the clone shares the same ByteBuffer instances as the
 			// original.
-			var result = MemberwiseClone();
-			return result;
+			return MemberwiseClone();
 		}
 
 		private int keyFormat;
