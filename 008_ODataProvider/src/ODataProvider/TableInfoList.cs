@@ -18,42 +18,36 @@ namespace ODataProvider
 		/// <summary>Get the TableInfo at the specified index.</summary>
 		public EvdeFen.Sql.TableInfo GetTableInfo(int index)
 		{
-			EvdeFen.Sql.TableInfo value_ = base.h(index);
-			return value_;
+			return base.h(index);
 		}
 		
 		public EvdeFen.Sql.TableInfo GetTableInfoByName(string tableName)
 		{
-			EvdeFen.Sql.TableInfo value_ = this.q(tableName);
-			return value_;
+			return this.q(tableName);
 		}
 		
 		/// <summary>Get the Catalog Name at the specified index.</summary>
 		public string GetCatalogNameAt(int index)
 		{
-			string value_ = base.h(index).GetCatalogName();
-			return value_;
+			return base.h(index).GetCatalogName();
 		}
 		
 		/// <summary>Get the Schema Name at the specified index.</summary>
 		public string GetSchemaNameAt(int index)
 		{
-			string value_ = base.h(index).GetSchemaName();
-			return value_;
+			return base.h(index).GetSchemaName();
 		}
 		
 		/// <summary>Get the Table Name at the specified index.</summary>
 		public string GetTableNameAt(int index)
 		{
-			string value_ = base.h(index).GetTableName();
-			return value_;
+			return base.h(index).GetTableName();
 		}
 		
 		/// <summary>Get the list of tables.</summary>
 		public EvdeFen.Sql.TableInfo[] ToArray()
 		{
-			EvdeFen.Sql.TableInfo[] value_ = g.O();
-			return value_;
+			return g.O();
 		}
 		
 		/// <summary>Get the index of the matching table in the list.</summary>
@@ -91,26 +85,22 @@ namespace ODataProvider
 		
 		public override string GetExtraInfo7(int index, string propertyName)
 		{
-			string value_ = base.h(index).GetExtraInfo(propertyName);
-			return value_;
+			return base.h(index).GetExtraInfo(propertyName);
 		}
 		
 		public override string GetExtraInfo6(string nameString, string propertyName)
 		{
-			string value_ = this.q(nameString).GetExtraInfo(propertyName);
-			return value_;
+			return this.q(nameString).GetExtraInfo(propertyName);
 		}
 		
 		public override string[] ListExtraInfoNames6(int index, string propertyName)
 		{
-			string[] value_ = base.h(index).ListExtraInfoNames();
-			return value_;
+			return base.h(index).ListExtraInfoNames();
 		}
 		
 		public override string[] ListExtraInfoNamesByName(string nameString)
 		{
-			string[] value_ = this.q(nameString).ListExtraInfoNames();
-			return value_;
+			return this.q(nameString).ListExtraInfoNames();
 		}
 		
 		/// <summary>
