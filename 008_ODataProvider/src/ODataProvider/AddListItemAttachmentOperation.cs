@@ -69,8 +69,7 @@ namespace ODataProvider{
 
 		public string GetDescriptor()
 		{
-			string text = this.BuildDescriptorXml();
-			return text;
+			return this.BuildDescriptorXml();
 		}
 
 		protected internal virtual String BuildDescriptorXml()

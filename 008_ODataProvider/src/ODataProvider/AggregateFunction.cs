@@ -38,20 +38,16 @@ namespace ODataProvider
 			return result;
 		}
 		public override bool ED() {
-			bool result = true;
-			return result;
+			return true;
 		}
 		public override object Evaluate(object[] values) {
-			object result = null;
-			return result;
+			return null;
 		}
 		public override bool IsServerSideFunction() {
-			bool result = true;
-			return result;
+			return true;
 		}
 		public override bool IsAggregateFunction() {
-			bool result = true;
-			return result;
+			return true;
 		}
 		/// <summary>
 		/// Accepts exactly one argument. Without a column binding, the argument's fixed value is

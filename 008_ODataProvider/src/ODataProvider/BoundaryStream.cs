@@ -278,14 +278,12 @@ namespace ODataProvider
 		{
 			// Position in the underlying stream is the total bytes read minus the bytes still
 			// buffered.
-			long result = totalRead - (length - position);
-			return result;
+			return totalRead - (length - position);
 		}
 		
 		internal  long  GetTotalRead()
 		{
-			long result = totalRead;
-			return result;
+			return totalRead;
 		}
 		
 		internal  bool  DrainStream()

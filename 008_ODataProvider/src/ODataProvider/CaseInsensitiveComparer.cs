@@ -8,8 +8,7 @@ namespace ODataProvider
 	{
 		public int Compare(string a, string b)
 		{
-			int result = string.Compare(a, b, true);
-			return result;
+			return string.Compare(a, b, true);
 		}
 	}
 }

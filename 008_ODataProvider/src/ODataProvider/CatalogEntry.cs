@@ -25,8 +25,7 @@ namespace ODataProvider
 
 		public CatalogInfo GetCatalogInfo()
 		{
-			CatalogInfo retVal = catalogInfo;
-			return retVal;
+			return catalogInfo;
 		}
 
 		public SchemaEntry FindSchema(string schema)

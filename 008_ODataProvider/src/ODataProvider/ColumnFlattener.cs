@@ -68,40 +68,34 @@ namespace ODataProvider
 
 		public string CurrentPath()
 		{
-			string path = currentNode.GetName();
-			return path;
+			return currentNode.GetName();
 		}
 
 		public NameValueStore GetColumns()
 		{
-			NameValueStore result = columns;
-			return result;
+			return columns;
 		}
 
 		public StringDictionary<string, string> GetHeaderNames()
 		{
-			StringDictionary<string, string> result = headers;
-			return result;
+			return headers;
 		}
 
 		public bool HasRows()
 		{
-			bool result = rows.r() > 0;
-			return result;
+			return rows.r() > 0;
 		}
 
 		public EventQueue TakeRow()
 		{
 			EventQueue first = rows.K(0);
 			rows.s(0);
-			EventQueue row = first;
-			return row;
+			return first;
 		}
 
 		public bool HasParent()
 		{
-			bool result = !(currentNode.GetParent() == null);
-			return result;
+			return !(currentNode.GetParent() == null);
 		}
 
 		/// <summary>
@@ -589,8 +583,7 @@ namespace ODataProvider
 							if (num > lastIndexOf)
 							{
 								str = TextHelper.a(path, num);
-								string str2 = SanitizePath(str, this.separator);
-								return str2;
+								return SanitizePath(str, this.separator);
 							}
 						}
 					}
@@ -624,8 +617,7 @@ namespace ODataProvider
 			{
 				str = StringHelper.jk(str, "@", this.separator + "");
 			}
-			string result = SanitizePath(str, this.separator);
-			return result;
+			return SanitizePath(str, this.separator);
 		}
 
 		/// <summary>
@@ -673,8 +665,7 @@ namespace ODataProvider
 				}
 				openBracket = false;
 			}
-			string str = new string(chars, 0, index);
-			return str;
+			return new string(chars, 0, index);
 		}
 	}
 }

@@ -191,8 +191,7 @@ namespace ODataProvider
                 }
             }
 
-            string result = text;
-            return result;
+            return text;
         }
 
         //

@@ -15,8 +15,7 @@ namespace ODataProvider
 				// A null left key sorts first against a non-null key. A null right key is passed
 				// to CompareKey unchanged. -2147483647 is used instead of Int32.MinValue, so
 				// negating the result cannot overflow.
-				int result = (left == null) ? ((right == null) ? 0 : -2147483647) : left.CompareKey(right);
-				return result;
+				return (left == null) ? ((right == null) ? 0 : -2147483647) : left.CompareKey(right);
 			}
 		}
 
@@ -26,14 +25,12 @@ namespace ODataProvider
 
 		public System.Collections.Generic.ICollection<TKey> GetKeys()
 		{
-			System.Collections.Generic.ICollection<TKey> result = this.Keys;
-			return result;
+			return this.Keys;
 		}
 
 		public System.Collections.Generic.ICollection<TValue> GetValues()
 		{
-			System.Collections.Generic.ICollection<TValue> result = this.Values;
-			return result;
+			return this.Values;
 		}
 	}
 }

@@ -63,8 +63,7 @@ namespace ODataProvider{
 
 		public new string GetDescriptor()
 		{
-			string result = "";
-			return result;
+			return "";
 		}
 	}
 }

@@ -83,8 +83,7 @@ namespace ODataProvider
         /// </summary>
         public bool HasEntries()
         {
-            bool result = Size() > 0;
-            return result;
+            return Size() > 0;
         }
     }
 }

@@ -36,8 +36,7 @@ namespace ODataProvider
 
 		public static bool FileExists(string fileName)
 		{
-			var result = new FileProbe(fileName).Y();
-			return result;
+			return new FileProbe(fileName).Y();
 		}
 
 		/// <summary>
@@ -200,8 +199,7 @@ namespace ODataProvider
 		public static long GetFileLength(string fileName)
 		{
 			var fileProbe = new FileProbe(fileName);
-			var result = fileProbe.q();
-			return result;
+			return fileProbe.q();
 		}
 	}
 }

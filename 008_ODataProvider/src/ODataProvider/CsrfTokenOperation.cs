@@ -84,8 +84,7 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     info.vQ("<output name='CSRFToken'   desc='The cross-site request forgery (CSRF) token to be set in the header for subsequent requests.' />");
     info.vQ("<output name='Cookie'      desc='The SAP cookie to be set in the header for subsequent requests.' />");
     info.vQ("</mirorel:info>");
-    string description = info.ToString();
-    return description;
+    return info.ToString();
   }
 
   public void Finish(BuilderState state) {

@@ -25,8 +25,7 @@ namespace ODataProvider
 			}
 		}
 		public CtQ<TResult> Ip() {
-			CtQ<TResult> result = this.inner;
-			return result;
+			return this.inner;
 		}
 		protected abstract void Visit<TNode>(Chk<TNode, TResult> node);
 	}

@@ -244,8 +244,7 @@ namespace ODataProvider {
             builder.vQ("<output name='id'             desc='Id of the returned entity.' />");
             builder.vQ("<output name='*'              desc='Entities may be returned with many values.' />");
             builder.vQ("</mirorel:info>");
-            string info = builder.ToString();
-            return info;
+            return builder.ToString();
         }
 
         protected internal string EntityId = "";

@@ -26,8 +26,7 @@ namespace ODataProvider
 
         public string DescribeOperation()
         {
-            string a = null;
-            return a;
+            return null;
         }
 
         public void UploadDocument(CommandArguments a)

@@ -22,8 +22,7 @@ namespace ODataProvider
 		/// </returns>
 		public static string MapSqlTypeToEdm(string dbTypeName)
         {
-	        string edmType = EdmTypeMapper.MapTypeCodeToEdm(ColumnInfoFactory.a(dbTypeName));
-	        return edmType;
+	        return EdmTypeMapper.MapTypeCodeToEdm(ColumnInfoFactory.a(dbTypeName));
 		}
 
 		/// <summary> Returns EDM4.0 dataType </summary>

@@ -15,8 +15,7 @@ namespace ODataProvider
 
         public String Describe()
 		{
-		String a = "";
-		return a;
+		return "";
 		}
 
     }

@@ -35,8 +35,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
   }
 
   public string GetDescription() {
-    string description = "";
-    return description;
+    return "";
   }
 
   public void Finish(BuilderState state) {

@@ -86,8 +86,7 @@ namespace ODataProvider {
     }
 
     public string GetDefaultValue() {
-      string result = "";
-      return result;
+      return "";
     }
   }
 }

@@ -63,15 +63,13 @@ namespace ODataProvider {
     /// translation.
     /// </summary>
     public static   string FormatMessage(string key,params object[]properties){
-      string message=Localizer.r((LocalizableBase)Instance,key,properties);
-      return message;
+      return Localizer.r((LocalizableBase)Instance,key,properties);
     } // FormatMessage
     /// <summary>
     /// Builds the exception with the localized text. Callers must throw it themselves.
     /// </summary>
     public static   CompileException CreateError(string code,string message,params object[]properties){
-      CompileException error=Localizer.H((LocalizableBase)Instance,code,message,properties);
-      return error;
+      return Localizer.H((LocalizableBase)Instance,code,message,properties);
     } // CreateError
     /// <summary>
     /// Only the language matching Localizer.C is translated. Any other language gets the key back
@@ -86,8 +84,7 @@ namespace ODataProvider {
           result=translated;
         }
       }
-      string t=result;
-      return t;
+      return result;
     } // Localize
   } // ErrorMessages
 } // ODataProvider

@@ -10,8 +10,7 @@ namespace ODataProvider
     {
         protected internal override SqlTable GetProcedureTable()
         {
-            SqlTable table = this.t.GetExec().GetTable();
-            return table;
+            return this.t.GetExec().GetTable();
         }
 
         /// <summary>

@@ -57,8 +57,7 @@ namespace ODataProvider{
 
 		public string GetDescriptor()
 		{
-			string result = null;
-			return result;
+			return null;
 		}
 	}
 }

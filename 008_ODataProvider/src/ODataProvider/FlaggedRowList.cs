@@ -12,8 +12,7 @@ namespace ODataProvider {
         }
 
         public bool HasPendingChanges() {
-            bool result = emit;
-            return result;
+            return emit;
         }
 
         public void ClearPending() {

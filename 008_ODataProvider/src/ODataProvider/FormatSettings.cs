@@ -13,8 +13,7 @@ namespace ODataProvider {
         private string format = null;
 
         public string GetFormat() {
-            string result = format;
-            return result;
+            return format;
         }
 
         public void SetFormat(string value) {
@@ -22,13 +21,11 @@ namespace ODataProvider {
         }
 
         public System.Type GetDataType() {
-            System.Type result = dataType;
-            return result;
+            return dataType;
         }
 
         public System.Type GetValueType() {
-            System.Type result = valueType;
-            return result;
+            return valueType;
         }
 
         public System.Globalization.CultureInfo GetCulture() {

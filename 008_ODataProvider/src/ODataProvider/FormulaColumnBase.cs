@@ -20,8 +20,7 @@ internal abstract class FormulaColumnBase : ExpressionBase {
     }
 
     protected override ColumnInfo gS(int b, int c) {
-        ColumnInfo d = columnInfo != null ? columnInfo : a(b);
-        return d;
+        return columnInfo != null ? columnInfo : a(b);
     }
 
     /// <summary>
@@ -55,8 +54,7 @@ internal abstract class FormulaColumnBase : ExpressionBase {
             children = new ValueList<ChildNode>();
         }
         
-        ValueList<ChildNode> c = children;
-        return c;
+        return children;
     }
 
     public override bool CI() {
@@ -75,13 +73,11 @@ internal abstract class FormulaColumnBase : ExpressionBase {
     }
 
     protected override CriteriaValue Co(EvalContext a) {
-        CriteriaValue b = EvaluateDefault(a);
-        return b;
+        return EvaluateDefault(a);
     }
 
     public override CriteriaValue Cv(EvalContext a) {
-        CriteriaValue b = EvaluateOrNull(a);
-        return b;
+        return EvaluateOrNull(a);
     }
 }
 }

@@ -238,8 +238,7 @@ namespace ODataProvider {
 				}
 			}
 
-			object value = GetColumnValue(evaluator.columnIndexes, row, evaluator.statement, column, resolver);
-			return value;
+			return GetColumnValue(evaluator.columnIndexes, row, evaluator.statement, column, resolver);
 		}
 
 		private static object EvaluateArgument(object argument, object row, ColumnResolver resolver) {

@@ -236,8 +236,7 @@ namespace ODataProvider {
 		}
 
 		private static FormulaEvaluator BuildColumn(FormulaEvaluator parent, SqlColumn column) {
-			FormulaEvaluator evaluator = FormulaEvaluator.CloneWithValue(parent, column);
-			return evaluator;
+			return FormulaEvaluator.CloneWithValue(parent, column);
 		}
 
 		private static object EvaluateConstant(SqlExpression expression) {

@@ -21,8 +21,7 @@ namespace ODataProvider
 
 		public bool IsMarked()
 		{
-			bool result = this.marked;
-			return result;
+			return this.marked;
 		}
 
 		public void ClearMark()
@@ -32,8 +31,7 @@ namespace ODataProvider
 
 		public IGroupKey GetOwner()
 		{
-			IGroupKey result = this.owner;
-			return result;
+			return this.owner;
 		}
 	}
 }

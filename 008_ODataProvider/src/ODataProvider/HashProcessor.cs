@@ -257,8 +257,7 @@ namespace ODataProvider
                 }
             }
 
-            var result = output.m();
-            return result;
+            return output.m();
         }
 
         protected internal override string GetOption(IParameterSource jma)

@@ -36,8 +36,7 @@ namespace ODataProvider{
 		public byte[] ExecuteRawRequest(CommandArguments a, string b, string d)
 		{
 			CreateHandler(a, b);
-			byte[] result = new HttpExecutor().h(this.handler, d);
-			return result;
+			return new HttpExecutor().h(this.handler, d);
 		}
 
 		private void CreateHandler(CommandArguments a, string b)

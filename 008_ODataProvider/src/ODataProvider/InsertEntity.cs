@@ -172,8 +172,7 @@ namespace ODataProvider {
             builder.vQ("<output name='id'             desc='Id of the returned entity.' />");
             builder.vQ("<output name='*'              desc='Entities may be returned with many values.' />");
             builder.vQ("</mirorel:info>");
-            string info = builder.ToString();
-            return info;
+            return builder.ToString();
         }
 
         internal StringDictionary<string, EvdeFen.Sql.ColumnInfo> ColumnMap = new StringDictionary<string, EvdeFen.Sql.ColumnInfo>();

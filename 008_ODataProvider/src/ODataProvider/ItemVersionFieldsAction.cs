@@ -168,8 +168,7 @@ namespace ODataProvider
             PropertyBag auth = new PropertyBag("anonymous", false, false);
             ArgumentWrapper wrapper = new ArgumentWrapper(auth);
             wrapper.s(true);
-            BuilderState row = wrapper;
-            return row;
+            return wrapper;
         }
     }
 }

@@ -58,8 +58,7 @@ internal class JsonPagingHandler : BatchWriter, IEventHandler {
   }
 
   public bool IsPageEnd() {
-    bool pageEnd = reachedObjectEnd;
-    return pageEnd;
+    return reachedObjectEnd;
   }
 }
 }

@@ -161,8 +161,7 @@ namespace ODataProvider {
 			}
 
 			public string GetName(int index) {
-				string name = this.names[index];
-				return name;
+				return this.names[index];
 			}
 
 			public int TopCount() {
@@ -177,13 +176,11 @@ namespace ODataProvider {
 			}
 
 			public int GetCount(int index) {
-				int count = this.counts[index];
-				return count;
+				return this.counts[index];
 			}
 
 			public int Depth() {
-				int depth = size;
-				return depth;
+				return size;
 			}
 		}
 	}

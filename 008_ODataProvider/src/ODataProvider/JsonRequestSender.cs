@@ -148,8 +148,7 @@ namespace ODataProvider
 
 		public string GetResponseBody()
 		{
-			string ret = "";
-			return ret;
+			return "";
 		}
 	}
 }

@@ -74,8 +74,7 @@ namespace ODataProvider{
 				a2 = "/" + a + b;
 			}
 
-			string result = StringHelper.Gm(a2);
-			return result;
+			return StringHelper.Gm(a2);
 		}
 
 		private string ResolveLibraryName(string a)

@@ -52,8 +52,7 @@ namespace ODataProvider
 
 		public String GetDescription()
 		{
-			String info = GetInfoXml();
-			return info;
+			return GetInfoXml();
 		}
 
 		protected internal virtual String GetInfoXml()
@@ -73,8 +72,7 @@ namespace ODataProvider
 
 		protected internal virtual String GetListPrefix()
 		{
-			String str = "";
-			return str;
+			return "";
 		}
 
 		public void WriteString(String url)

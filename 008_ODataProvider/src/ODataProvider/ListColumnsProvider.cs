@@ -371,8 +371,7 @@ namespace ODataProvider
             c.vQ("<output name='systemdatatype'    desc='Data type of the column.' />");
             c.vQ("<output name='hidden'            desc='Boolean indicating if the column is hidden.' />");
             c.vQ("</mirorel:info>");
-            string d = c.ToString();
-            return d;
+            return c.ToString();
         }
 
         private bool IsReservedName(string c)

@@ -128,13 +128,11 @@ namespace ODataProvider
 
 		public String GetDescription()
 		{
-			String info = this.GetInfoXml();
-			return info;
+			return this.GetInfoXml();
 		}
         protected internal virtual String GetDefaultFields()
         {
-            String str = "";
-            return str;
+            return "";
         }
         protected internal virtual String GetInfoXml()
         {

@@ -46,8 +46,7 @@ namespace ODataProvider
 		}
 		public string GetRequestText()
 		{
-			string aa = localFile.l();
-			return aa;
+			return localFile.l();
 		}
 		public void SetLocalFileName(string aa)
 		{
@@ -494,8 +493,7 @@ namespace ODataProvider
 		}
 		public ObjectList2 GetResponseLength()
 		{
-			ObjectList2 aa = items;
-			return aa;
+			return items;
 		}
 		public void SetListName(string aa)
 		{

@@ -63,8 +63,7 @@ namespace ODataProvider
             c.vQ("<output name='basetemplate'        desc='Base template for the table.' />");
             c.vQ("<output name='defaultviewurl'      desc='A URL to the default view for the list or library.' />");
             c.vQ("</mirorel:info>");
-            string d = c.ToString();
-            return d;
+            return c.ToString();
         }
 
         public void AddItem(BuilderState c)

@@ -51,33 +51,27 @@ namespace ODataProvider
         }
         public string GetResponseText()
         {
-            string value = listName.l();
-            return value;
+            return listName.l();
         }
         public string SendMessage()
         {
-            string value = query.l();
-            return value;
+            return query.l();
         }
         public string GetSoapVersion()
         {
-            string value = viewName.l();
-            return value;
+            return viewName.l();
         }
         public string GetCurrentPath()
         {
-            string value = viewId.l();
-            return value;
+            return viewId.l();
         }
         public string GetCurrentNodeName()
         {
-            string value = viewType.l();
-            return value;
+            return viewType.l();
         }
         public string GetParameterList()
         {
-            string value = viewFields.l();
-            return value;
+            return viewFields.l();
         }
         public void GetAttributeValue(string value)
         {
@@ -109,8 +103,7 @@ namespace ODataProvider
         }
         public bool GetRequestText()
         {
-            bool value = isDefaultView;
-            return value;
+            return isDefaultView;
         }
         public void SetFormBasedAuth(bool value)
         {
@@ -177,8 +170,7 @@ namespace ODataProvider
             catch (Exception)
             {
             }
-            int result = count;
-            return result;
+            return count;
         }
         private void LoadViewProperties(string path)
         {

@@ -62,8 +62,7 @@ internal class LocalizedMessages : LocalizableBase {
   string LocalizableBase.Localize(string language, string key) { return Translate(language, key); }
 
   public static CompileException CreateError(String code, String message, params System.Object[] args) {
-    CompileException error = Localizer.H(Instance, code, message, args);
-    return error;
+    return Localizer.H(Instance, code, message, args);
   }
 }
 }

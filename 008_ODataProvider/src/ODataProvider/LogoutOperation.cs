@@ -21,8 +21,7 @@ namespace ODataProvider
 
         public String GetResponseBody()
 		{
-		String a = "";
-		return a;
+		return "";
 		}
 
     }

@@ -9,8 +9,7 @@ namespace ODataProvider
 		{
 			public int Compare(CriteriaValue a, CriteriaValue c)
 			{
-				int result = a.CompareTo(c);
-				return result;
+				return a.CompareTo(c);
 			}
 		}
 
@@ -157,8 +156,7 @@ namespace ODataProvider
 		{
 			// Adding the value to zero converts it to decimal when the data type is 7, and to
 			// double otherwise.
-			CriteriaValue result = ValueMath.Add(new EvaluatedResult((dataType == 7) ? (object)0m : (object)0d), value);
-			return result;
+			return ValueMath.Add(new EvaluatedResult((dataType == 7) ? (object)0m : (object)0d), value);
 		}
 
 		private CriteriaValue SelectMedian(ValueList<CriteriaValue> values)

@@ -101,8 +101,7 @@ namespace ODataProvider
         //     The columns
         public ColumnResolver GetColumnInfos()
         {
-            ColumnResolver result = ColumnInfoSet;
-            return result;
+            return ColumnInfoSet;
         }
 
         //
@@ -232,8 +231,7 @@ namespace ODataProvider
             // OriginalName keeps the alias of the resolved column, while the new meta takes the
             // query's own name and alias.
             sqlColumnMeta.OriginalName = info.GetColumnAlias();
-            SqlColumnMeta result = sqlColumnMeta;
-            return result;
+            return sqlColumnMeta;
         }
     }
 }

@@ -21,8 +21,7 @@ namespace ODataProvider
 		public ValueList<T> GetItems()
 		{
 			// This is the live list, not a copy, so it shows later registrations too.
-			ValueList<T> retVal = this.result;
-			return retVal;
+			return this.result;
 		}
 		
 		private Dictionary<string, Object> registeredMap = new Dictionary<string, Object>(StringComparer.OrdinalIgnoreCase);

@@ -39,8 +39,7 @@ namespace ODataProvider {
     }
 
     public string Describe() {
-      string result = "";
-      return result;
+      return "";
     }
 
     private void AddNavigationViews(QueryNode node, CommandArguments args) {

@@ -49,8 +49,7 @@ namespace ODataProvider
 					}
 				}
 			}
-			ValueList<EvalContext> result = nodes;
-			return result;
+			return nodes;
 		}
 	}
 }

@@ -27,8 +27,7 @@ namespace ODataProvider
 
 		public SqlExpression GetCondition()
 		{
-			SqlExpression result = this.condition;
-			return result;
+			return this.condition;
 		}
 
 		public override void CQ(BindContext context)
@@ -61,34 +60,29 @@ namespace ODataProvider
 
 		public override bool IsSingleOperand()
 		{
-			bool result = true;
-			return result;
+			return true;
 		}
 
 		public override bool NeedsFullScan()
 		{
-			bool result = base.NeedsFullScan() || this.requiresFullScan;
-			return result;
+			return base.NeedsFullScan() || this.requiresFullScan;
 		}
 
 		public override bool HasAlias()
 		{
 			// A NOT built without a join table can still report an alias through the base, even
 			// though GetAlias returns null here.
-			bool result = this.alias != null || base.HasAlias();
-			return result;
+			return this.alias != null || base.HasAlias();
 		}
 
 		public override string GetAlias()
 		{
-			string result = this.alias;
-			return result;
+			return this.alias;
 		}
 
 		protected override CriteriaValue NormalizeValue(CriteriaValue value)
 		{
-			CriteriaValue result = this.NegateValue(value);
-			return result;
+			return this.NegateValue(value);
 		}
 	}
 }

@@ -17,8 +17,7 @@ namespace ODataProvider
 
 			public override int GetHashCode()
 			{
-				int result = 0;
-				return result;
+				return 0;
 			}
 		}
 
@@ -43,8 +42,7 @@ namespace ODataProvider
 			{
 				key = NullKeyMap.pseudoNullKey;
 			}
-			IGroupRow result = this.Lookup(key);
-			return result;
+			return this.Lookup(key);
 		}
 
 		/// <summary>
@@ -70,8 +68,7 @@ namespace ODataProvider
 
 		public bool IsEmpty()
 		{
-			bool result = this.Count == 0;
-			return result;
+			return this.Count == 0;
 		}
 	}
 }

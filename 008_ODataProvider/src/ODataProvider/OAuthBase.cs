@@ -114,8 +114,7 @@ internal class OAuthTokenOperation : OAuthBase, ConnectionCommandBase {
   }
 
   public string GetDescription() {
-    string description = "";
-    return description;
+    return "";
   }
 }
 
@@ -131,8 +130,7 @@ internal class OAuthRequestOperation : OAuthBase, ConnectionCommandBase {
   }
 
   public string GetDescription() {
-    string description = "";
-    return description;
+    return "";
   }
 }
 }

@@ -48,8 +48,7 @@ namespace ODataProvider {
       sb.vQ("<output name='other:TableHref'     desc='The URL to the item.' />");
       sb.vQ("<output name='other:TableKind'     desc='The kind of item.' />");
       sb.vQ("</mirorel:info>");
-      string result = sb.ToString();
-      return result;
+      return sb.ToString();
     }
 
     public virtual void RegisterEntity(BuilderState row) {

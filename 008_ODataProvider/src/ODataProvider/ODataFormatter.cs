@@ -222,8 +222,7 @@ namespace ODataProvider
 				ret.vQ(p);
 			}
 
-			string r = ret.ToString();
-			return r;
+			return ret.ToString();
 		}
 
 		public static string FormatJsonValue(ColumnMetadata odataProperty, string spaces, double odataVersion)
@@ -285,8 +284,7 @@ namespace ODataProvider
 			else
 				throw LocalizedMessages.CreateError("ADO Core", "The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", new object[] { odataProperty.InternalDataType });
 
-			string r = ret.ToString();
-			return r;
+			return ret.ToString();
 		}
 
 		public static string FormatXmlValue(ColumnMetadata odataProperty, string spaces)

@@ -484,8 +484,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		return result;
 	}
 	private string ResolveTableName(string name) {
-		string result=TableRenames.ContainsKey(name)?TableRenames.e(name):name;
-		return result;
+		return TableRenames.ContainsKey(name)?TableRenames.e(name):name;
 	}
 	protected internal virtual void SaveColumnMetadata(ColumnMetadata column) {
 		// Maps a real table name to the name the connection exposes, using the pairs gathered in
@@ -550,12 +549,10 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 	}
 	private string GetDescription(string description) {
 		// Descriptions default to null unless NullDescriptions is turned off.
-		string result=Connection.xy("NullDescriptions",true)?null:description;
-		return result;
+		return Connection.xy("NullDescriptions",true)?null:description;
 	}
 	public string GetDefaultValue() {
-		string result="";
-		return result;
+		return "";
 	}
 	protected internal string LinkedPrefix="Linked";
 	protected internal string TableName="";

@@ -74,8 +74,7 @@ namespace ODataProvider
 		}
 		public bool ShouldStopReading()
 		{
-			bool result=false;
-			return result;
+			return false;
 		}
 		public void OnFlagChanged(bool value)
 		{
@@ -99,8 +98,7 @@ namespace ODataProvider
 		}
 		public override QueryNode GetMetadata()
 		{
-			QueryNode result=metadata;
-			return result;
+			return metadata;
 		}
 		public void OnValueChanged(string value)
 		{
@@ -370,8 +368,7 @@ namespace ODataProvider
 				string original=name;
 				name=currentSchema.Namespace+"."+TextHelper.a(original,currentSchema.ServiceVersion.Length+1);
 			}
-			string result=name;
-			return result;
+			return name;
 		}
 		public void OnCharacters(string value)
 		{

@@ -765,8 +765,7 @@ namespace ODataProvider {
         builder.a( 0, 11, "" );
       }
 
-      string resolved = builder.ToString();
-      return resolved;
+      return builder.ToString();
     }
 
     /// <summary>

@@ -201,8 +201,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   }
 
   public bool HasMore() {
-    bool hasMore = false;
-    return hasMore;
+    return false;
   }
 
   public void Close() {

@@ -155,8 +155,7 @@ namespace ODataProvider {
 
 		public virtual QueryNode GetMetadata()
 		{
-			QueryNode metaData = _metaData; 
-			return metaData;
+			return _metaData;
 		}
 
 		public virtual void ClearMetadata()

@@ -19,8 +19,7 @@ namespace ODataProvider
 		/// </summary>
 		protected internal override IResultSet EB()
 		{
-			IResultSet result = ExecuteDefault();
-			return result;
+			return ExecuteDefault();
 		}
 		/// <summary>
 		/// ReadResultSetForLastResultInformationData
@@ -28,8 +27,7 @@ namespace ODataProvider
 		protected internal override IResultSet TransformResult(IResultSet resultSet)
 		{
 			// The result set passes through unchanged.
-			IResultSet result = resultSet;
-			return result;
+			return resultSet;
 		}
 	}
 }

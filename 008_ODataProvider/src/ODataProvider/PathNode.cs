@@ -15,8 +15,7 @@ namespace ODataProvider
 
 		public string GetName()
 		{
-			string result = name;
-			return result;
+			return name;
 		}
 
 		public void SetName(string value)
@@ -26,8 +25,7 @@ namespace ODataProvider
 
 		public PathNode GetParent()
 		{
-			PathNode result = this.parent;
-			return result;
+			return this.parent;
 		}
 
 		public void SetParent(PathNode value)
@@ -37,8 +35,7 @@ namespace ODataProvider
 
 		public ItemCollection<PathNode> GetChildren()
 		{
-			ItemCollection<PathNode> result = children;
-			return result;
+			return children;
 		}
 
 		public void AddChild(PathNode child)
@@ -59,8 +56,7 @@ namespace ODataProvider
 
 		public EventQueue GetCells()
 		{
-			EventQueue result = cells;
-			return result;
+			return cells;
 		}
 
 		public void SetSealed(bool value)
@@ -70,8 +66,7 @@ namespace ODataProvider
 
 		public bool IsSealed()
 		{
-			bool result = isSealed;
-			return result;
+			return isSealed;
 		}
 
 		public void Detach()

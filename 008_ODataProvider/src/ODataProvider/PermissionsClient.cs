@@ -77,8 +77,7 @@ namespace ODataProvider
 		}
 		protected internal override string ResolveAttribute(ODataProvider.IParameterSource aa)
 		{
-			string ab = base.ResolveAttribute(aa);
-			return ab;
+			return base.ResolveAttribute(aa);
 		}
 	}
 }

@@ -54,24 +54,21 @@ namespace ODataProvider
 		{
 			int value = source.ReadByte();
 			Advance(1);
-			int result = value;
-			return result;
+			return value;
 		}
 		
 		public override int Read(byte[] buffer)
 		{
 			int count = source.Read(buffer);
 			Advance(count);
-			int result = count;
-			return result;
+			return count;
 		}
 		
 		public override int ReadBuffer(byte[] buffer, int offset, int count)
 		{
 			int read = source.ReadBuffer(buffer, offset, count);
 			Advance(read);
-			int result = read;
-			return result;
+			return read;
 		}
 		
 		public override long Seek(long count)
@@ -79,8 +76,7 @@ namespace ODataProvider
 			long skipped = source.Seek(count);
 			// Skipped bytes count toward progress but do not trigger a report.
 			bytesRead += count;
-			long result = skipped;
-			return result;
+			return skipped;
 		}
 		
 		public override void  Close()

@@ -55,8 +55,7 @@ namespace ODataProvider{
 				N(EvdeFen.Sql.ResultInfo.Complete);
 			}
 
-			IQueryEvaluationResult iQueryEvaluationResult = base.Evaluate(b);
-			return iQueryEvaluationResult;
+			return base.Evaluate(b);
 		}
 
 		protected internal override bool ValidateExpression(SqlExpression b)

@@ -15,8 +15,7 @@ namespace ODataProvider {
         }
 
         internal ValueList<BuilderState> GetItems() {
-            ValueList<BuilderState> result = this.items;
-            return result;
+            return this.items;
         }
 
         /// <summary>

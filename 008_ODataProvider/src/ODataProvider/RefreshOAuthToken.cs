@@ -63,8 +63,7 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
   void IJsonReaderEvents.OnCollection(ValueList<BuilderState> items) { OnResponse(items); }
 
   public string GetDescription() {
-    string t = "";
-    return t;
+    return "";
   }
 } // RefreshOAuthToken
 } // ODataProvider

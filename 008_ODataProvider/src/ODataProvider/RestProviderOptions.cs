@@ -16,8 +16,7 @@ namespace ODataProvider {
 
     protected internal override string GetSchemaName() {
       // The schema comes from the "schema" connection property as passed through StringHelper.GO.
-      string schema = StringHelper.GO(GetDataConnection().GetConnectionProperty("schema"));
-      return schema;
+      return StringHelper.GO(GetDataConnection().GetConnectionProperty("schema"));
     }
   }
 }

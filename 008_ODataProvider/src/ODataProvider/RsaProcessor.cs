@@ -42,8 +42,7 @@ namespace ODataProvider
 
 		public byte[] GetOutput()
 		{
-			var array = output.m();
-			return array;
+			return output.m();
 		}
 
 		public void SetSignature(byte[] amt)
@@ -85,8 +84,7 @@ namespace ODataProvider
 
 		public string GetMgf1Hash()
 		{
-			var text = mgf1Hash.l();
-			return text;
+			return mgf1Hash.l();
 		}
 
 		public void SetMgf1Hash(string str)
@@ -96,8 +94,7 @@ namespace ODataProvider
 
 		public string GetOaepParams()
 		{
-			var text = oaepParams.l();
-			return text;
+			return oaepParams.l();
 		}
 
 		public void SetOaepParams(string str)
@@ -112,8 +109,7 @@ namespace ODataProvider
 
 		public Certificate GetCertificate()
 		{
-			var result = certificate;
-			return result;
+			return certificate;
 		}
 
 		protected internal override string GetOption(IParameterSource jma)

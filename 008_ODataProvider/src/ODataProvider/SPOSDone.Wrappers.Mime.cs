@@ -70,8 +70,7 @@ namespace ODataProvider
         /// </summary>
         public int GetCount()
         {
-            int qsize = mimeMessage.GetParts().Count;
-            return qsize;
+            return mimeMessage.GetParts().Count;
         }
 
         /// <summary>
@@ -80,8 +79,7 @@ namespace ODataProvider
         /// </summary>
         public byte[] GetItemBytes(int i)
         {
-            byte[] strData = ((MimePart)mimeMessage.GetParts()[i]).GetContent();
-            return strData;
+            return ((MimePart)mimeMessage.GetParts()[i]).GetContent();
         }
 
         public void CommitItems()

@@ -95,8 +95,7 @@ namespace ODataProvider
         /// </summary>
         public byte[] GetOutput()
         {
-            byte[] keyArray = hashProcessor.GetResult();
-            return keyArray;
+            return hashProcessor.GetResult();
         }
 
         /// <summary>
@@ -377,8 +376,7 @@ namespace ODataProvider
 
         public byte[] GetCertificateData()
         {
-            byte[] reData = rsaProcessor.GetOutput();
-            return reData;
+            return rsaProcessor.GetOutput();
         }
 
         /// <summary>

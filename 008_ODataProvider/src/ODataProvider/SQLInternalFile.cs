@@ -133,8 +133,7 @@ namespace ODataProvider
 
       public string GetBuffer()
       {
-         string s = bulk_builder.ToString();
-         return s;
+         return bulk_builder.ToString();
       }
 
       public void AppendText(string value)

@@ -78,8 +78,7 @@ namespace ODataProvider
 		}
 		public SchemaInfo GetSchemaInfo()
 		{
-			SchemaInfo retVal = this.schemaInfo;
-			return retVal;
+			return this.schemaInfo;
 		}
 		/// <summary>
 		/// A lock_Renamed state is never overwritten here, so a level once marked complete stays

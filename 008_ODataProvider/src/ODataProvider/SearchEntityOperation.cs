@@ -28,8 +28,7 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
     info.vQ("<output name='id'             desc='Id of the returned entity.' />");
     info.vQ("<output name='*'              desc='Entities may be returned with many values.' />");
     info.vQ("</mirorel:info>");
-    string description = info.ToString();
-    return description;
+    return info.ToString();
   }
 
   public void Finish(BuilderState state) {

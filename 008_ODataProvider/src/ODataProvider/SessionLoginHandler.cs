@@ -32,8 +32,7 @@ namespace ODataProvider
 
 		public new string GetResponseBody()
 		{
-			string ret = "";
-			return ret;
+			return "";
 		}
 	}
 }

@@ -15,14 +15,12 @@ namespace ODataProvider
 
         public QueryNode GetSession()
         {
-            QueryNode node = (helper != null) ? helper.GetMetadata() : null;
-            return node;
+            return (helper != null) ? helper.GetMetadata() : null;
         }
 
         public String Describe()
 		{
-		String a = "";
-		return a;
+		return "";
 		}
 
     }

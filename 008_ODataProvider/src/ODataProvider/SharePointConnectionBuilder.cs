@@ -1973,13 +1973,11 @@ namespace ODataProvider
     }
     public static string ToIsoDateTime(string value)
     {
-      string result = ODataProvider.DateTimeParser.N(value, false, true).F().Z(ODataProvider.SharePointConnectionBuilder.IsoDateTimeFormat);
-      return result;
+      return ODataProvider.DateTimeParser.N(value, false, true).F().Z(ODataProvider.SharePointConnectionBuilder.IsoDateTimeFormat);
     }
     public static string BuildXPathAttribute(string name)
     {
-      string result = "./@" + name;
-      return result;
+      return "./@" + name;
     }
     static NameValueStore GetListTemplates()
     {

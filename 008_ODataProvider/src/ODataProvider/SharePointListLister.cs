@@ -55,8 +55,7 @@ namespace ODataProvider {
     }
 
     public string Describe() {
-      string result = "";
-      return result;
+      return "";
     }
   }
 }

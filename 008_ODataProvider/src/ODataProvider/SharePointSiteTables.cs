@@ -25,8 +25,7 @@ namespace ODataProvider {
     }
 
     public string Describe() {
-      string result = null;
-      return result;
+      return null;
     }
   }
 }

@@ -21,8 +21,7 @@ namespace ODataProvider
 
 		public int Compare(object x, object y)
 		{
-			int i = string.Compare(((SortInfo)x).SortKey, ((SortInfo)y).SortKey, System.StringComparison.OrdinalIgnoreCase);
-			return i;
+			return string.Compare(((SortInfo)x).SortKey, ((SortInfo)y).SortKey, System.StringComparison.OrdinalIgnoreCase);
 		}
 	}
 

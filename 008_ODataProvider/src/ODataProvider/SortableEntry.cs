@@ -11,8 +11,7 @@ namespace ODataProvider {
         {
             // Ordinal comparison ignoring case, so the order does not depend on the current
             // culture.
-            int result = string.Compare(((SortableEntry)x).SortName, ((SortableEntry)y).SortName, System.StringComparison.OrdinalIgnoreCase);
-            return result;
+            return string.Compare(((SortableEntry)x).SortName, ((SortableEntry)y).SortName, System.StringComparison.OrdinalIgnoreCase);
         }
         public String SortName = "";
         public String Description = "";

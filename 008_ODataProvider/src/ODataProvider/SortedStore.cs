@@ -24,14 +24,12 @@ namespace ODataProvider
 		public TValue Lookup(TKey key)
 		{
 			// The indexer throws KeyNotFoundException when the key is absent.
-			TValue result = base[key];
-			return result;
+			return base[key];
 		}
 
 		public int CountEntries()
 		{
-			int result = this.Keys.Count;
-			return result;
+			return this.Keys.Count;
 		}
 	}
 }

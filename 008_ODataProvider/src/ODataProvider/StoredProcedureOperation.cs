@@ -367,8 +367,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
   }
 
   public string GetDescription() {
-    string description = "";
-    return description;
+    return "";
   }
 }
 

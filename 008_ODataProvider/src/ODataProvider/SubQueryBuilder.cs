@@ -15,23 +15,19 @@ namespace ODataProvider {
         }
         
         private SqlTable GetOwnTable() {
-            SqlTable tempQuery = GetTableOf(GetStatement());
-            return tempQuery;
+            return GetTableOf(GetStatement());
         }
         
         protected T GetOwner() {
-            T result = weAreA;
-            return result;
+            return weAreA;
         }
         
         public ValueList<CtQ<T>> GetChildBuilders() {
-            ValueList<CtQ<T>> result = details;
-            return result;
+            return details;
         }
         
         public SqlStatement GetStatement() {
-            SqlStatement result = statement;
-            return result;
+            return statement;
         }
         
         /// <summary>
@@ -98,8 +94,7 @@ namespace ODataProvider {
         }
 
         protected virtual SqlTable GetTableOf(SqlStatement query) {
-            SqlTable result = query.GetTable();
-            return result;
+            return query.GetTable();
         }
     }
 }

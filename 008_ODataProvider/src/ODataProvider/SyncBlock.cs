@@ -7,21 +7,18 @@ namespace ODataProvider
 	internal class SyncBlock
 	{
 		public int GetItemCount() {
-			int s = this.J.G();
-			return s;
+			return this.J.G();
 		}
 
 		public SyncItem GetItem(int index) {
-			SyncItem d = this.J.Cy(index);
-			return d;
+			return this.J.Cy(index);
 		}
 
 		public SyncItem AddItem() {
 			SyncItem tq = new SyncItem();
 			this.J.Add(tq);
 			
-			SyncItem n = tq;
-			return n;
+			return tq;
 		}
 		
 		private ValueList<SyncItem> J = new ValueList<SyncItem>();

@@ -43,8 +43,7 @@ namespace ODataProvider
 				throw xC;
 			}
 			
-			SyncBlock[] tmp = sY.Y(typeof(SyncBlock));
-			return tmp;
+			return sY.Y(typeof(SyncBlock));
 		}
 		
 		public void WriteStart(string id)

@@ -16,38 +16,31 @@ namespace ODataProvider
 		}
 		public string GetFirstValue()
 		{
-			string b = firstValue.l();
-			return b;
+			return firstValue.l();
 		}
 		public string GetSecondValue()
 		{
-			string b = secondValue.l();
-			return b;
+			return secondValue.l();
 		}
 		public string GetThirdValue()
 		{
-			string b = this.thirdValue.l();
-			return b;
+			return this.thirdValue.l();
 		}
 		public string GetFourthValue()
 		{
-			string b = this.fourthValue.l();
-			return b;
+			return this.fourthValue.l();
 		}
 		public string GetFifthValue()
 		{
-			string b = fifthValue.l();
-			return b;
+			return fifthValue.l();
 		}
 		public long GetByteCount()
 		{
-			long b = this.byteCount;
-			return b;
+			return this.byteCount;
 		}
 		public bool IsEnabled()
 		{
-			bool b = enabled;
-			return b;
+			return enabled;
 		}
 		public void SetFirstValue(string b)
 		{

@@ -5,8 +5,7 @@ namespace ODataProvider {
         public static string NewId() {
             // Only the 32-bit hash of a GUID is kept, so ids are up to 8 hex digits and may
             // repeat.
-            string id = System.Guid.NewGuid().GetHashCode().ToString("x");
-            return id;
+            return System.Guid.NewGuid().GetHashCode().ToString("x");
         }
     }
 }

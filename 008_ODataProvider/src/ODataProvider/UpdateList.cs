@@ -100,8 +100,7 @@ namespace ODataProvider
 		}
 		public string GetDescription()
 		{
-			var info = "";
-			return info;
+			return "";
 		}
 		public void WriteRowBulk(string first, string second, string third, bool flag, string fourth)
 		{

@@ -46,8 +46,7 @@ namespace ODataProvider
 		protected internal override int UR(IDataMetadata metadata, SqlStatement statement)
 		{
 			// Always reports 0 affected rows without running anything.
-			int ret = 0;
-			return ret;
+			return 0;
 		}
 		/// <summary>
 		/// HandleSelectInUpdateOrDelete
@@ -74,24 +73,21 @@ namespace ODataProvider
 		{
 			// The SQL builders below return null, so no preamble, select or update text is
 			// produced for upserts.
-			string ret = null;
-			return ret;
+			return null;
 		}
 		/// <summary>
 		/// GetSelectStatement
 		/// </summary>
 		protected internal override string Uy(SqlCollection<SqlColumn> columns, ColumnInfo[] columnInfos)
 		{
-			string ret = null;
-			return ret;
+			return null;
 		}
 		/// <summary>
 		/// GetUpdateStatement
 		/// </summary>
 		protected internal override string AC(SqlCollection<SqlColumn> columns)
 		{
-			string ret = null;
-			return ret;
+			return null;
 		}
 	}
 }

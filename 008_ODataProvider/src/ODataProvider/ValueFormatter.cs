@@ -25,8 +25,7 @@ namespace ODataProvider
 		public string FormatString(string text)
 		{
 			object value = parseOptions.h(text, dataType, scale);
-			string result = formatOptions.Jw(value);
-			return result;
+			return formatOptions.Jw(value);
 		}
 	}
 }

@@ -30,8 +30,7 @@ namespace ODataProvider
 
         public static CompileException CreateException(string code, string message, params object[] args)
         {
-            CompileException error = Localizer.H(Instance, code, message, args);
-            return error;
+            return Localizer.H(Instance, code, message, args);
         }
 
         public static ValueResolver Instance = new ValueResolver();

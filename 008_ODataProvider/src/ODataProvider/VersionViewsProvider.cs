@@ -17,8 +17,7 @@ namespace ODataProvider
 
         public string DescribeOperation()
         {
-            string c = null;
-            return c;
+            return null;
         }
 
         public void AddItem(BuilderState c)

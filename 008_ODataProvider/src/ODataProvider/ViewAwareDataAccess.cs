@@ -82,8 +82,7 @@ namespace ODataProvider {
                 views.AddRange(_next.GetViews(catalog, schema, view));
             }
 
-            TableInfo[] result = views.ToArray();
-            return result;
+            return views.ToArray();
         }
 
         public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int options) {
@@ -96,8 +95,7 @@ namespace ODataProvider {
                 command.SetQuery(query.GetQuery());
                 command.SetCommandType(1);
                 command.Prepare();
-                var result = command.Execute(parameters);
-                return result;
+                return command.Execute(parameters);
             }
 
             return base.ExecuteQuery(query, parameters, options);
@@ -108,8 +106,7 @@ namespace ODataProvider {
 
             public bool Apply(ValueList<ViewSource> sources, SqlParser parser) {
                 this.sources = sources;
-                bool modified = Modify(parser);
-                return modified;
+                return Modify(parser);
             }
 
             protected override SqlTable Visit(SqlTable table) {
@@ -124,8 +121,7 @@ namespace ODataProvider {
                     return expanded;
                 }
 
-                var result = base.Visit(table);
-                return result;
+                return base.Visit(table);
             }
 
             protected override SqlColumn Visit(SqlColumn column) {
@@ -154,8 +150,7 @@ namespace ODataProvider {
                     }
                 }
 
-                var result = base.Visit(column);
-                return result;
+                return base.Visit(column);
             }
         }
     }

@@ -11,8 +11,7 @@ namespace ODataProvider
 		protected WrappedExpression(string name, ConditionNode child) : base(name, child) {
 		}
 		protected ConditionNode GetChild() {
-			ConditionNode result = this.g;
-			return result;
+			return this.g;
 		}
 		public override void gv(ChildNode previous, ChildNode child) {
 			// Changing the child drops the cached child list so it is rebuilt with the new child.
@@ -40,12 +39,10 @@ namespace ODataProvider
 			return result;
 		}
 		public override bool CI() {
-			bool result = ((ConditionNode) this.g).CI();
-			return result;
+			return ((ConditionNode) this.g).CI();
 		}
 		public override string GetAlias() {
-			string result = this.g.GetAlias();
-			return result;
+			return this.g.GetAlias();
 		}
 		public override void CQ(BindContext bindContext) {
 			((ConditionNode) this.g).CQ(bindContext);
@@ -55,17 +52,14 @@ namespace ODataProvider
 		/// NormalizeValue.
 		/// </summary>
 		protected override CriteriaValue Co(EvalContext context) {
-			CriteriaValue result = this.NegateValue(((ConditionNode) this.g).CD(context));
-			return result;
+			return this.NegateValue(((ConditionNode) this.g).CD(context));
 		}
 		public override CriteriaValue Cv(EvalContext context) {
-			CriteriaValue result = this.NormalizeValue(((ConditionNode) this.g).Cv(context));
-			return result;
+			return this.NormalizeValue(((ConditionNode) this.g).Cv(context));
 		}
 		protected override EvdeFen.Sql.ColumnInfo gS(int bias, int row)
 		{
-			EvdeFen.Sql.ColumnInfo result = (this.g == null) ? this.a(bias) : this.g.gJ(bias, row);
-			return result;
+			return (this.g == null) ? this.a(bias) : this.g.gJ(bias, row);
 		}
 		private ChildNode g;
 		private ValueList<ChildNode> v;

@@ -1534,8 +1534,7 @@ namespace ODataProvider {
     /// Decodes a value with the XML parser.
     /// </summary>
     protected internal string ReadXmlValue(string text) {
-      string value = xmlReader.ParseValue(text);
-      return value;
+      return xmlReader.ParseValue(text);
     }
 
     /// <summary>

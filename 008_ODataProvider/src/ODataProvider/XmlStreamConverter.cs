@@ -517,8 +517,7 @@ namespace ODataProvider {
 					patternSlashes++;
 				}
 			}
-			bool same = (pathSlashes == patternSlashes);
-			return same;
+			return (pathSlashes == patternSlashes);
 		}
 		public static int DefaultCapacity = ColumnFlattener.MultiModeFirst;
 		public static int MaxCapacity = ColumnFlattener.MultiModeJoin;
