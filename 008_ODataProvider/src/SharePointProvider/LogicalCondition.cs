@@ -25,8 +25,7 @@ namespace SharePointProvider {
         }
 
         public string GetText() {
-            string result=text;
-            return result;
+            return text;
         }
 
         public LogicalCondition Combine(LogicalCondition o, SqlLogicalOperator logicalOp) {

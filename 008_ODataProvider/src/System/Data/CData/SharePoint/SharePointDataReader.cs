@@ -288,13 +288,11 @@ namespace System.Data.CData.SharePoint {
 
     public CDataBigDecimal GetBigDecimal(int ordinal) {
       // Wraps the native value so callers see only scale, precision, sign and text.
-      CDataBigDecimal _cdbd = new CDataBigDecimal(GetNativeBigDecimal(ordinal));
-      return _cdbd;
+      return new CDataBigDecimal(GetNativeBigDecimal(ordinal));
     }
 
     public CDataBigDecimal GetBigDecimal(String name) {
-      CDataBigDecimal _cdbd = GetBigDecimal(GetOrdinal(name));
-      return _cdbd;
+      return GetBigDecimal(GetOrdinal(name));
     }
 
     public override System.Collections.Generic.List<global::EvdeFen.Sql.SQLWarning> GetWarnings() {

@@ -48,8 +48,7 @@ namespace System.Data.CData.SharePoint
 
         public virtual SharePointParameter Clone()
         {
-            SharePointParameter p = (SharePointParameter)MemberwiseClone();
-            return p;
+            return (SharePointParameter)MemberwiseClone();
         }
 
         object ICloneable.Clone()

@@ -24,38 +24,32 @@ namespace System.Data.CData.SharePoint
 
 		public override DbConnection CreateConnection()
 		{
-			DbConnection sharePointConnection = new SharePointConnection();
-			return sharePointConnection;
+			return new SharePointConnection();
 		}
 
 		public override DbCommand CreateCommand()
 		{
-			DbCommand sharePointCommand = new SharePointCommand();
-			return sharePointCommand;
+			return new SharePointCommand();
 		}
 
 		public override DbConnectionStringBuilder CreateConnectionStringBuilder()
 		{
-			DbConnectionStringBuilder sharePointConnectionStringBuilder = new SharePointConnectionStringBuilder();
-			return sharePointConnectionStringBuilder;
+			return new SharePointConnectionStringBuilder();
 		}
 
 		public override DbParameter CreateParameter()
 		{
-			DbParameter sharePointParameter = new SharePointParameter();
-			return sharePointParameter;
+			return new SharePointParameter();
 		}
 
 		public override DbDataAdapter CreateDataAdapter()
 		{
-			DbDataAdapter sharePointDataAdapter = new SharePointDataAdapter();
-			return sharePointDataAdapter;
+			return new SharePointDataAdapter();
 		}
 
 		public override DbCommandBuilder CreateCommandBuilder()
 		{
-			DbCommandBuilder sharePointCommandBuilder = new SharePointCommandBuilder();
-			return sharePointCommandBuilder;
+			return new SharePointCommandBuilder();
 		}
 
 		/// <summary>
@@ -93,8 +87,7 @@ namespace System.Data.CData.SharePoint
 			FieldInfo field = type.GetField("Instance");
 			if (field != null)
 			{
-				object value = field.GetValue(null);
-				return value;
+				return field.GetValue(null);
 			}
 			else
 			{
