@@ -8,9 +8,9 @@ namespace ODataProvider
 	/// A builder of the client-side query tree as its visitors see it: Ip is the builder above it
 	/// (null at the root), IR runs a step on the builder and the builders below it.
 	/// </summary>
-	internal interface CtQ<T>
+	internal interface IQueryBuilderNode<T>
 	{
-		CtQ<T> Ip();
+		IQueryBuilderNode<T> Ip();
 
 		void IR<TNode>(Chk<TNode, T> step);
 	}
@@ -18,7 +18,7 @@ namespace ODataProvider
 	/// <summary>A step run on each builder of the tree (EH), with the builder's owner.</summary>
 	internal interface Chk<TNode, TOwner>
 	{
-		void EH(CtQ<TOwner> builder, TOwner owner);
+		void EH(IQueryBuilderNode<TOwner> builder, TOwner owner);
 	}
 
 	/// <summary>

@@ -7,10 +7,10 @@ namespace ODataProvider
 	/// <summary>
 	/// Visitor holding another visitor, which Ip returns; a null node is skipped.
 	/// </summary>
-	internal abstract class DelegatingVisitor<TResult> : CtQ<TResult>
+	internal abstract class DelegatingVisitor<TResult> : IQueryBuilderNode<TResult>
 	{
-		private CtQ<TResult> inner;
-		public DelegatingVisitor(CtQ<TResult> inner) {
+		private IQueryBuilderNode<TResult> inner;
+		public DelegatingVisitor(IQueryBuilderNode<TResult> inner) {
 			this.inner = inner;
 		}
 		public void IR<TNode>(Chk<TNode, TResult> node) {
@@ -24,7 +24,7 @@ namespace ODataProvider
 				throw ex;
 			}
 		}
-		public CtQ<TResult> Ip() {
+		public IQueryBuilderNode<TResult> Ip() {
 			return this.inner;
 		}
 		protected abstract void Visit<TNode>(Chk<TNode, TResult> node);

@@ -3,13 +3,13 @@ namespace ODataProvider {
     using EvdeFen.Sql;
     
     abstract class SubQueryBuilder<T> : DelegatingVisitor<T> {
-        private ValueList<CtQ<T>> details = new ValueList<CtQ<T>>();
+        private ValueList<IQueryBuilderNode<T>> details = new ValueList<IQueryBuilderNode<T>>();
         private SqlStatement statement;
         private T weAreA;
         
         protected abstract void ApplyToStatement(int analysisLevel, BindContext ctxBlock);
 
-        protected SubQueryBuilder(T weAreA, SqlStatement query, CtQ<T> cte) : base(cte) {
+        protected SubQueryBuilder(T weAreA, SqlStatement query, IQueryBuilderNode<T> cte) : base(cte) {
             this.statement = query;
             this.weAreA = weAreA;
         }
@@ -22,7 +22,7 @@ namespace ODataProvider {
             return weAreA;
         }
         
-        public ValueList<CtQ<T>> GetChildBuilders() {
+        public ValueList<IQueryBuilderNode<T>> GetChildBuilders() {
             return details;
         }
         
@@ -35,7 +35,7 @@ namespace ODataProvider {
         /// </summary>
         protected int CountDepth() {
             int result = 0;
-            CtQ<T> p = Ip();
+            IQueryBuilderNode<T> p = Ip();
             while (p != null) {
                 p = p.Ip();
                 result++;
@@ -49,13 +49,13 @@ namespace ODataProvider {
             } catch (Exception) {}
         }
         
-        protected virtual void ClearChildren(ValueList<CtQ<T>> collectDestroyables) {
+        protected virtual void ClearChildren(ValueList<IQueryBuilderNode<T>> collectDestroyables) {
             collectDestroyables.Clear();
         }
         
         protected override void Visit<TResult>(Chk<TResult, T> o) {
             // The children are visited before this builder.
-            foreach (CtQ<T> node in GetChildBuilders()) {
+            foreach (IQueryBuilderNode<T> node in GetChildBuilders()) {
                 node.IR(o);
             }
             o.EH(this, GetOwner());
@@ -77,7 +77,7 @@ namespace ODataProvider {
         /// last.
         /// </summary>
         private void ApplyToChildren(int analysisLevel, BindContext ctxBlock) {
-            foreach (CtQ<T> node in GetChildBuilders()) {
+            foreach (IQueryBuilderNode<T> node in GetChildBuilders()) {
                 bool typeCheck = (node is SubQueryBuilder<T>);
                 if (typeCheck)
                     ((SubQueryBuilder<T>) node).ApplyToChildren(analysisLevel + 1, ctxBlock);
