@@ -12,11 +12,11 @@ namespace ODataProvider
 	{
 		IQueryBuilderNode<T> Ip();
 
-		void IR<TNode>(Chk<TNode, T> step);
+		void IR<TNode>(IQueryBuilderVisitor<TNode, T> step);
 	}
 
 	/// <summary>A step run on each builder of the tree (EH), with the builder's owner.</summary>
-	internal interface Chk<TNode, TOwner>
+	internal interface IQueryBuilderVisitor<TNode, TOwner>
 	{
 		void EH(IQueryBuilderNode<TOwner> builder, TOwner owner);
 	}

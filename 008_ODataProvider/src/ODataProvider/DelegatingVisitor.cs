@@ -13,7 +13,7 @@ namespace ODataProvider
 		public DelegatingVisitor(IQueryBuilderNode<TResult> inner) {
 			this.inner = inner;
 		}
-		public void IR<TNode>(Chk<TNode, TResult> node) {
+		public void IR<TNode>(IQueryBuilderVisitor<TNode, TResult> node) {
 			try {
 				bool flag = node != null;
 				if (flag) {
@@ -27,6 +27,6 @@ namespace ODataProvider
 		public IQueryBuilderNode<TResult> Ip() {
 			return this.inner;
 		}
-		protected abstract void Visit<TNode>(Chk<TNode, TResult> node);
+		protected abstract void Visit<TNode>(IQueryBuilderVisitor<TNode, TResult> node);
 	}
 }

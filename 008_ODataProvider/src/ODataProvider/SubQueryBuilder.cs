@@ -53,7 +53,7 @@ namespace ODataProvider {
             collectDestroyables.Clear();
         }
         
-        protected override void Visit<TResult>(Chk<TResult, T> o) {
+        protected override void Visit<TResult>(IQueryBuilderVisitor<TResult, T> o) {
             // The children are visited before this builder.
             foreach (IQueryBuilderNode<T> node in GetChildBuilders()) {
                 node.IR(o);
