@@ -174,7 +174,7 @@ namespace ODataProvider {
                     resultFields = new string[1];
                     // With ID URLs the result table has a single Id column of length 2000, since
                     // the value is a whole URL.
-                    resultColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", 16, 2000);
+                    resultColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000);
                     resultFields[0] = "id";
                 } else {
                     resultColumns = new EvdeFen.Sql.ColumnInfo[keyColumns.e()];

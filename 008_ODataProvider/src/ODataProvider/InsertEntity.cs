@@ -107,7 +107,7 @@ namespace ODataProvider {
             if (flag) {
                 resultColumns = new EvdeFen.Sql.ColumnInfo[1];
                 resultFields = new string[1];
-                resultColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", 16, 2000);
+                resultColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000);
                 // Insert results are read from the response's "entry:id" or "properties:" fields,
                 // unlike the delete path, which copies values it stored itself.
                 resultFields[0] = "entry:id";

@@ -154,9 +154,9 @@ namespace ODataProvider
 
 		private static CriteriaValue Coerce(CriteriaValue value, int dataType)
 		{
-			// Adding the value to zero converts it to decimal when the data type is 7, and to
+			// Adding the value to zero converts it to decimal when the data type is decimal, and to
 			// double otherwise.
-			return ValueMath.Add(new EvaluatedResult((dataType == 7) ? (object)0m : (object)0d), value);
+			return ValueMath.Add(new EvaluatedResult((dataType == EvdeFen.Sql.ColumnInfo.DATA_TYPE_DECIMAL) ? (object)0m : (object)0d), value);
 		}
 
 		private CriteriaValue SelectMedian(ValueList<CriteriaValue> values)

@@ -664,7 +664,7 @@ namespace ODataProvider {
         ColumnResolver resolver = ColumnProvider.B( Context, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName() );
         for ( int i = 0; i < resolver.e(); i++ ) {
           EvdeFen.Sql.ColumnInfo column = resolver.e( i );
-          if ( column.GetDataType() == 6 && "Edm.DateTime".Equals( column.GetExtraInfo( "other:internaldatatype" ) ) ) {
+          if ( column.GetDataType() == EvdeFen.Sql.ColumnInfo.DATA_TYPE_TIMESTAMP && "Edm.DateTime".Equals( column.GetExtraInfo( "other:internaldatatype" ) ) ) {
             DateTimeColumns.Add( column.GetColumnName().ToLower() );
           }
         }

@@ -171,7 +171,7 @@ namespace ODataProvider {
       } else {
         identColumns = new EvdeFen.Sql.ColumnInfo[1];
         identcolumnnames = new string[1];
-        identColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", 16, 2000);
+        identColumns[0] = new EvdeFen.Sql.ColumnInfo("Id", EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000);
         identcolumnnames[0] = "id";
       }
       try {
