@@ -50,9 +50,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The API profile in a .APIP file at a path.</summary>
-	internal sealed class Pf : ProfileStore
+	internal sealed class ApiProfileFile : ProfileStore
 	{
-		public Pf(string path)
+		public ApiProfileFile(string path)
 		{
 			location = path;
 		}
@@ -116,9 +116,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>The result of an internal procedure run: no rows.</summary>
-	internal sealed class bz : ResultSetOperation
+	internal sealed class EmptyResult : ResultSetOperation
 	{
-		public bz() : base(0) { }
+		public EmptyResult() : base(0) { }
 	}
 
 	/// <summary>A schema script found to run.</summary>
@@ -130,9 +130,9 @@ namespace ODataProvider
 	}
 
 	/// <summary>A schema script run for its rows (s: by name; no rows when the script is optional and not there).</summary>
-	internal sealed class wm : QueryHandle
+	internal sealed class SchemaScriptQuery : QueryHandle
 	{
-		public wm(SharePointConnection2 connection, object context) : base(connection, context)
+		public SchemaScriptQuery(SharePointConnection2 connection, object context) : base(connection, context)
 		{
 		}
 
@@ -149,17 +149,17 @@ namespace ODataProvider
 	}
 
 	/// <summary>The general batch manager: each statement of the batch runs on its own.</summary>
-	internal sealed class Uh : BatchOperationManager
+	internal sealed class GeneralBatchManager : BatchOperationManager
 	{
-		public Uh(SharePointConnection2 connection) : base(connection)
+		public GeneralBatchManager(SharePointConnection2 connection) : base(connection)
 		{
 		}
 	}
 
 	/// <summary>The bulk batch manager (a BULK_* keyword of the statement kind): the statements run as a batch.</summary>
-	internal sealed class ml : BatchOperationManager
+	internal sealed class BulkBatchManager : BatchOperationManager
 	{
-		public ml(SharePointConnection2 connection) : base(connection)
+		public BulkBatchManager(SharePointConnection2 connection) : base(connection)
 		{
 		}
 	}

@@ -5,26 +5,26 @@ using EvdeFen.Sql;
 namespace ODataProvider
 {
 	/// <summary>What a table listing asks for: A the tables, V the views.</summary>
-	internal enum mr
+	internal enum TableListKind
 	{
 		A,
 		V
 	}
 
 	/// <summary>A data access that lists tables of the given types (the data connection's logging access, and the next one where it has it).</summary>
-	internal interface Sz
+	internal interface ITableTypeLister
 	{
 		TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes);
 	}
 
 	/// <summary>An error a data access raises for a metadata call it does not serve (the connection then falls back).</summary>
-	internal class fA : Exception
+	internal class MetadataNotSupportedException : Exception
 	{
-		public fA(string message) : base(message) { }
+		public MetadataNotSupportedException(string message) : base(message) { }
 	}
 
 	/// <summary>A list of foreign keys.</summary>
-	internal sealed class UI
+	internal sealed class ForeignKeyList
 	{
 		private readonly List<ForeignKeyInfo> keys = new List<ForeignKeyInfo>();
 

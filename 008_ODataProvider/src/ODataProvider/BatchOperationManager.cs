@@ -7,7 +7,7 @@ namespace ODataProvider
     /// Collects statements with their parameter sets and runs them one by one, keeping rows
     /// affected and errors for each index.
     /// </summary>
-    internal class BatchOperationManager : IBatchOperationMgr, mA
+    internal class BatchOperationManager : IBatchOperationMgr, IBatchSizeOptions
     {
         private int updateOptions = 0;
         private static object RemoveMarker = new object();
@@ -203,7 +203,7 @@ namespace ODataProvider
                 {
                     if (insertCommand == null)
                     {
-                        insertCommand = new NP();
+                        insertCommand = new InsertCommand();
                         insertCommand.G(1);
                         insertCommand.m(this.connection);
                     }

@@ -7,13 +7,13 @@ namespace ODataProvider
 	/// <summary>
 	/// Visitor holding another visitor, which Ip returns; a null node is skipped.
 	/// </summary>
-	internal abstract class DelegatingVisitor<TResult> : CtQ<TResult>
+	internal abstract class DelegatingVisitor<TResult> : IQueryBuilderNode<TResult>
 	{
-		private CtQ<TResult> inner;
-		public DelegatingVisitor(CtQ<TResult> inner) {
+		private IQueryBuilderNode<TResult> inner;
+		public DelegatingVisitor(IQueryBuilderNode<TResult> inner) {
 			this.inner = inner;
 		}
-		public void IR<TNode>(Chk<TNode, TResult> node) {
+		public void IR<TNode>(IQueryBuilderVisitor<TNode, TResult> node) {
 			try {
 				bool flag = node != null;
 				if (flag) {
@@ -24,10 +24,9 @@ namespace ODataProvider
 				throw ex;
 			}
 		}
-		public CtQ<TResult> Ip() {
-			CtQ<TResult> result = this.inner;
-			return result;
+		public IQueryBuilderNode<TResult> Ip() {
+			return this.inner;
 		}
-		protected abstract void Visit<TNode>(Chk<TNode, TResult> node);
+		protected abstract void Visit<TNode>(IQueryBuilderVisitor<TNode, TResult> node);
 	}
 }

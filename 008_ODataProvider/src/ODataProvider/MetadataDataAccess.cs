@@ -65,7 +65,7 @@ namespace ODataProvider {
 		}
 
 		public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query) {
-			return new mP(query);
+			return new MetadataTablesEvaluation(query);
 		}
 		
 		public EvdeFen.Sql.IDataConnection GetConnection() {
@@ -902,7 +902,7 @@ namespace ODataProvider {
 				columns.s(5, columnNameFilter, "ColumnName");
 			}
 			string connectionProperty = connection.GetConnectionProperty("PseudoColumns");
-			ValueList<md> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
+			ValueList<PseudoColumnSetting> pseudoColumnsList = ColumnInfoFactory.Uk(connectionProperty, tablePattern);
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			for (int i = 0; i < columns.e(); i++)
 			{

@@ -1,5 +1,5 @@
 namespace ODataProvider {
-  internal class RestProviderOptions : Nj {
+  internal class RestProviderOptions : ProviderOptionsExtension {
     /// <summary>
     /// Registers the "rest" provider with its metadata collections, its query evaluator and OAuth
     /// options.
@@ -16,8 +16,7 @@ namespace ODataProvider {
 
     protected internal override string GetSchemaName() {
       // The schema comes from the "schema" connection property as passed through StringHelper.GO.
-      string schema = StringHelper.GO(GetDataConnection().GetConnectionProperty("schema"));
-      return schema;
+      return StringHelper.GO(GetDataConnection().GetConnectionProperty("schema"));
     }
   }
 }

@@ -201,12 +201,12 @@ namespace ODataProvider
 			hideConnectionString = this.GetBoolProperty("HideConnectionStringInLog", false);
 			maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
 
-			message.vQ(eA.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
+			message.vQ(LogMessages.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
 
-			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(eA.O("Edition: [{0}].", edition));
+			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.O("Edition: [{0}].", edition));
 
 			WriteLog(message.ToString(), 1);
-			WriteLog(eA.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
+			WriteLog(LogMessages.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
 
 			if (this.GetBoolProperty("ConnectOnOpen", false))
 			{
@@ -233,13 +233,13 @@ namespace ODataProvider
 				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
 			}
 
-			WriteLog(eA.O("Closed {0} connection.", "SharePoint"), 1);
+			WriteLog(LogMessages.O("Closed {0} connection.", "SharePoint"), 1);
 
 			if (logger != null)
 			{
-				if (logger is ej)
+				if (logger is NamedLogger)
 				{
-					((ej)logger).G();
+					((NamedLogger)logger).G();
 				}
 				logger = null;
 			}
@@ -577,8 +577,7 @@ namespace ODataProvider
 				access = cacheAccess.a(providerName, cacheProperties);
 			}
 
-			IDataAccess result = access;
-			return result;
+			return access;
 		}
 
 		public StringDictionary<string, ColumnResolver> GetStatementColumns(SqlStatement statement)
@@ -713,9 +712,9 @@ namespace ODataProvider
 		public void SetLogSink(ILogSink sink)
 		{
 			logSink = sink;
-			if (logger is ej)
+			if (logger is NamedLogger)
 			{
-				((ej)logger).G(sink);
+				((NamedLogger)logger).G(sink);
 			}
 			else
 			{
@@ -916,7 +915,7 @@ namespace ODataProvider
 		{
 			if (logger == null && logWriter != null)
 			{
-				logger = new eI(logWriter, this.GetVerbosity());
+				logger = new LogWriterLogger(logWriter, this.GetVerbosity());
 			}
 			return logger;
 		}
@@ -1113,7 +1112,7 @@ namespace ODataProvider
 			{
 				return extensions.FunctionResolverExtension;
 			}
-			else if (extensionType == typeof(Ur))
+			else if (extensionType == typeof(IBulkInfoColumns))
 			{
 				return extensions.BulkInfoColumns;
 			}
@@ -1125,12 +1124,12 @@ namespace ODataProvider
 			return extensions.DataTypeExtension;
 		}
 
-		public Ur GetExternalBulkInfo()
+		public IBulkInfoColumns GetExternalBulkInfo()
 		{
 			return extensions.BulkInfoColumns;
 		}
 
-		public bQ GetCapabilities()
+		public ITableCapabilities GetCapabilities()
 		{
 			return extensions.CapabilitySettings;
 		}
@@ -1307,8 +1306,7 @@ namespace ODataProvider
 				builder.vQ(StringHelper.Uo("{0}={1}", name, value));
 			}
 
-			string result = builder.ToString();
-			return result;
+			return builder.ToString();
 		}
 
 		public string GetDefaultLocation()
@@ -1488,7 +1486,7 @@ namespace ODataProvider
 			// "General" mode always uses the general batch manager, whatever the keywords say.
 			if (StringHelper.sN("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
 			{
-				return new Uh(this);
+				return new GeneralBatchManager(this);
 			}
 			// The bulk manager is chosen only when the keyword matching the statement kind is
 			// present. For example, BULK_UPDATE enables it for UPDATE only.
@@ -1527,7 +1525,7 @@ namespace ODataProvider
 			}
 			if (useBulk)
 			{
-				return new ml(this);
+				return new BulkBatchManager(this);
 			}
 			else
 			{
@@ -1538,7 +1536,7 @@ namespace ODataProvider
 		public string[] GetBatchKeywords(SqlStatement statement)
 		{
 			string[] keywords = null;
-			bQ capabilities = GetCapabilities();
+			ITableCapabilities capabilities = GetCapabilities();
 			// Customized capabilities decide per table and give null when there is no table.
 			// Otherwise the process-wide keyword list applies to every table.
 			if (capabilities != null)
@@ -1571,8 +1569,7 @@ namespace ODataProvider
 				keywords = supported.O();
 			}
 
-			string[] result = keywords;
-			return result;
+			return keywords;
 		}
 
 		public bool IsProviderCapability(ProviderCapability capability)
@@ -1669,15 +1666,13 @@ namespace ODataProvider
 		protected internal string GetCacheCatalog()
 		{
 			string cacheCatalog = GetConnectionProperty("cachecatalog");
-			string result = StringHelper.GD(cacheCatalog) ? null : cacheCatalog;
-			return result;
+			return StringHelper.GD(cacheCatalog) ? null : cacheCatalog;
 		}
 
 		protected internal string GetCacheSchema()
 		{
 			string cacheSchema = GetConnectionProperty("cacheschema");
-			string result = StringHelper.GD(cacheSchema) ? null : cacheSchema;
-			return result;
+			return StringHelper.GD(cacheSchema) ? null : cacheSchema;
 		}
 
 		internal void ResetState()
@@ -1935,7 +1930,7 @@ namespace ODataProvider
 					}
 
 					string loggerName = fileLogger.q();
-					logger = new ej(loggerName, verbosity);
+					logger = new NamedLogger(loggerName, verbosity);
 				}
 
 				// The effective log file is written back, so later reads of "Logfile" and the
@@ -1974,14 +1969,12 @@ namespace ODataProvider
 
 		private string GetMaxLogFileSize()
 		{
-			string maxSize = GetConnectionProperty("maxlogfilesize");
-			return maxSize;
+			return GetConnectionProperty("maxlogfilesize");
 		}
 
 		private int GetMaxLogFileCount()
 		{
-			int maxCount = GetIntProperty("maxlogfilecount", -1);
-			return maxCount;
+			return GetIntProperty("maxlogfilecount", -1);
 		}
 
 		private void LoadRuntimeSettings()
@@ -2065,7 +2058,7 @@ namespace ODataProvider
 			ValueList<BuilderState> rows;
 			try
 			{
-				wm query = new wm(this, null);
+				SchemaScriptQuery query = new SchemaScriptQuery(this, null);
 				// A CompileException from the query yields an empty list instead of failing the
 				// open.
 				rows = query.s("sys_connect.rsd", true);
@@ -2267,7 +2260,7 @@ namespace ODataProvider
 				if (configured is Type)
 				{
 					Type extensionType = (Type)configured;
-					Ur bulkInfo = extensionType == null ? null : (Ur)Activator.CreateInstance(extensionType);
+					IBulkInfoColumns bulkInfo = extensionType == null ? null : (IBulkInfoColumns)Activator.CreateInstance(extensionType);
 					AttachConnection(bulkInfo);
 					extensions.BulkInfoColumns = bulkInfo;
 				}
@@ -2283,7 +2276,7 @@ namespace ODataProvider
 				if (configured is Type)
 				{
 					Type extensionType = (Type)configured;
-					bQ capabilities = extensionType == null ? null : (bQ)Activator.CreateInstance(extensionType);
+					ITableCapabilities capabilities = extensionType == null ? null : (ITableCapabilities)Activator.CreateInstance(extensionType);
 					AttachConnection(capabilities);
 					extensions.CapabilitySettings = capabilities;
 				}
@@ -2314,14 +2307,14 @@ namespace ODataProvider
 				string profile = GetConnectionProperty("profile");
 				if (StringHelper.z(profile, ".APIP", true))
 				{
-					profileStore = new Pf(profile);
+					profileStore = new ApiProfileFile(profile);
 				}
 				else
 				{
 					string location = this.GetLocation();
 					if (StringHelper.z(location, ".APIP", true))
 					{
-						profileStore = new Pf(location);
+						profileStore = new ApiProfileFile(location);
 					}
 				}
 			}
@@ -2655,9 +2648,9 @@ namespace ODataProvider
 						{
 							EvdeFen.Sql.SchemaInfo schemaInfo = schemaEnumerator.get_Current();
 
-							if (access is Sz) 
+							if (access is ITableTypeLister) 
 							{
-								tables.m(((Sz)access).ListTablesLogged(schemaInfo.GetCatalogName(), schemaInfo.GetSchemaName(), tableFilter, tableTypes));
+								tables.m(((ITableTypeLister)access).ListTablesLogged(schemaInfo.GetCatalogName(), schemaInfo.GetSchemaName(), tableFilter, tableTypes));
 							}
 							else
 							{
@@ -2668,9 +2661,9 @@ namespace ODataProvider
 				}
 				else
 				{
-					if (access is Sz) 
+					if (access is ITableTypeLister) 
 					{
-						tables.m(((Sz)access).ListTablesLogged(catalogFilter, schemaFilter, tableFilter, tableTypes));
+						tables.m(((ITableTypeLister)access).ListTablesLogged(catalogFilter, schemaFilter, tableFilter, tableTypes));
 					}
 					else
 					{
@@ -2702,8 +2695,7 @@ namespace ODataProvider
 			{
 				tables.G();
 			}
-			TableInfo[] result = tables.ToArray();
-			return result;
+			return tables.ToArray();
 		}
 
 		internal TableInfo[] ListViewInfos(string catalog, string schema, string view, ListingOptions options)
@@ -2783,8 +2775,7 @@ namespace ODataProvider
 			{
 				views.G();
 			}
-			TableInfo[] result = views.ToArray();
-			return result;
+			return views.ToArray();
 		}
 
 		internal ColumnInfo[] ListColumnInfos(string catalog, string schema, string table, ColumnQueryOptions options)
@@ -2911,8 +2902,7 @@ namespace ODataProvider
 				throw ErrorFactory2.e("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
 			}
 
-			ColumnInfo[] result = columns.W();
-			return result;
+			return columns.W();
 		}
 
 		internal EvdeFen.Sql.ForeignKeyInfo[] ListForeignKeys(string catalog, string schema, string table, int keyType)
@@ -2936,13 +2926,13 @@ namespace ODataProvider
 				// column query per table.
 				EvdeFen.Sql.ColumnInfo[] keyColumns = GetKeyColumns(catalog, schema, table);
 				EvdeFen.Sql.TableInfo[] tables = GetTables(catalog, schema, null);
-				UI allKeys = new UI();
+				ForeignKeyList allKeys = new ForeignKeyList();
 				foreach (EvdeFen.Sql.TableInfo tableInfo in tables)
 				{
 					allKeys.m(GetReferencedForeignKeys(tableInfo.GetCatalogName(), tableInfo.GetSchemaName(), tableInfo.GetTableName()));
 				}
 				ForeignKeyInfo[] candidates = allKeys.m();
-				UI exportedKeys = new UI();
+				ForeignKeyList exportedKeys = new ForeignKeyList();
 				foreach (EvdeFen.Sql.ColumnInfo keyColumn in keyColumns)
 				{
 					foreach (EvdeFen.Sql.ForeignKeyInfo candidate in candidates)
@@ -3030,8 +3020,7 @@ namespace ODataProvider
 			{
 				((ObjectListBase<EvdeFen.Sql.SpInfo>)procedures).G();
 			}
-			EvdeFen.Sql.SpInfo[] result = procedures.GetAllProcedures();
-			return result;
+			return procedures.GetAllProcedures();
 		}
 
 		internal EvdeFen.Sql.SpParameterInfo[] ListProcedureParameterInfos(string catalog, string schema, string procedure, ProcedureParameterOptions options)
@@ -3112,8 +3101,7 @@ namespace ODataProvider
 			}
 
 			parameters.s(restrictions);
-			EvdeFen.Sql.SpParameterInfo[] result = parameters.GetParameters();
-			return result;
+			return parameters.GetParameters();
 		}
 
 		internal IndexInfo[] ListIndexInfos(string catalog, string schema, string table, IndexOptions options)
@@ -3192,7 +3180,7 @@ namespace ODataProvider
 					}
 				}
 			}
-			catch (fA)
+			catch (MetadataNotSupportedException)
 			{
 			}
 
@@ -3418,7 +3406,7 @@ namespace ODataProvider
 		{
 			ColumnResolver columns = this.ListColumnsWithOption(catalog, schema, table, true);
 
-			UI foreignKeys = new UI();
+			ForeignKeyList foreignKeys = new ForeignKeyList();
 			EvdeFen.Sql.ColumnInfo[] allColumns = columns.W();
 			for (int index = 0; index < allColumns.Length; index++)
 			{
@@ -3428,15 +3416,14 @@ namespace ODataProvider
 					foreignKeys.m(ParseReferenceForeignKeys(column));
 				}
 			}
-			EvdeFen.Sql.ForeignKeyInfo[] result = foreignKeys.m();
-			return result;
+			return foreignKeys.m();
 		}
 
 		private EvdeFen.Sql.ForeignKeyInfo[] ParseReferenceForeignKeys(EvdeFen.Sql.ColumnInfo column)
 		{
 			string reference = column.GetReference();
 
-			UI foreignKeys = new UI();
+			ForeignKeyList foreignKeys = new ForeignKeyList();
 			if (!StringHelper.GD(reference))
 			{
 				// Wrapping in parentheses lets "A.Id, B.Id" parse as one expression list. A single
@@ -3525,8 +3512,7 @@ namespace ODataProvider
 					foreignKeys.Y(new EvdeFen.Sql.ForeignKeyInfo(pkCatalog, pkSchema, pkTable, pkColumn, column.GetCatalogName(), column.GetSchemaName(), column.GetTableName(), column.GetColumnName(), primaryKeyName, foreignKeyName, (short)7));
 				}
 			}
-			EvdeFen.Sql.ForeignKeyInfo[] result = foreignKeys.m();
-			return result;
+			return foreignKeys.m();
 		}
 
 		public CacheConfig GetCacheOptions()
@@ -3556,8 +3542,7 @@ namespace ODataProvider
 				}
 			}
 
-			ColumnResolver result = new ColumnResolver((EvdeFen.Sql.ColumnInfo[])joinColumns.O());
-			return result;
+			return new ColumnResolver((EvdeFen.Sql.ColumnInfo[])joinColumns.O());
 		}
 
 		private static void SetCacheProperty(NameValueStore properties, string name, string value)
@@ -3624,11 +3609,10 @@ namespace ODataProvider
 		{
 			// Restriction kinds 2, 3, 4 and 6 cannot be pushed to the provider. They are
 			// re-applied locally to the fetched list. Only kind 1 values are sent as filters.
-			bool isPattern = restriction.w == 4 || restriction.w == 2 || restriction.w == 3 || restriction.w == 6;
-			return isPattern;
+			return restriction.w == 4 || restriction.w == 2 || restriction.w == 3 || restriction.w == 6;
 		}
 
-		internal sealed class LoggingDataAccess : ProxyIDataAccess, Sz, IDataAccess, IRelationalDataAccess
+		internal sealed class LoggingDataAccess : ProxyIDataAccess, ITableTypeLister, IDataAccess, IRelationalDataAccess
 		{
 			private bool useExtendedTables = false;
 			private SharePointConnection2 owner;
@@ -3640,7 +3624,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 			{
-				owner.WriteLog(eA.O("Executing catalog query."), 2);
+				owner.WriteLog(LogMessages.O("Executing catalog query."), 2);
 				long started = ArrayHelper.O();
 				EvdeFen.Sql.CatalogInfo[] catalogs;
 				long finished;
@@ -3661,9 +3645,9 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed catalog query,"),
+						LogMessages.O("Executed catalog query,"),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(catalogs == null) ? 0 : catalogs.Length,
 							finished - started
@@ -3674,9 +3658,9 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed catalog query,"),
+						LogMessages.O("Executed catalog query,"),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3689,7 +3673,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
 			{
-				owner.WriteLog(eA.O("Executing schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing schema query: [{0}].", new object[1]
 				{
 					(catalog == null) ? "<NULL>" : catalog
 				}), 2);
@@ -3739,12 +3723,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.O("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(schemas == null) ? 0 : schemas.Length,
 							finished - started
@@ -3755,12 +3739,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.O("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3773,7 +3757,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3782,16 +3766,16 @@ namespace ODataProvider
 				long finished;
 				try
 				{
-					tables = ListTableInfosCore(catalog, schema, table, null, mr.A);
+					tables = ListTableInfosCore(catalog, schema, table, null, TableListKind.A);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3802,12 +3786,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3820,7 +3804,7 @@ namespace ODataProvider
 
 			public TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes)
 			{
-				owner.WriteLog(eA.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3829,16 +3813,16 @@ namespace ODataProvider
 				long finished;
 				try
 				{
-					tables = ListTableInfosCore(catalog, schema, table, tableTypes, mr.A);
+					tables = ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.A);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3849,12 +3833,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3867,7 +3851,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetViews(string catalog, string schema, string view)
 			{
-				owner.WriteLog(eA.O("Executing view schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing view schema query: [{0}].", new object[1]
 				{
 					(view == null) ? "<NULL>" : view
 				}), 2);
@@ -3881,16 +3865,16 @@ namespace ODataProvider
 					string viewName = view;
 					string[] viewTypes = new string[1];
 					viewTypes[0] = "VIEW";
-					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, mr.V);
+					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, TableListKind.V);
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.O("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(views == null) ? 0 : views.Length,
 							finished - started
@@ -3901,12 +3885,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.O("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -3919,7 +3903,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing column schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing column schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3994,12 +3978,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.O("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(columns == null) ? 0 : columns.Length,
 							finished - started
@@ -4010,12 +3994,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.O("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4028,7 +4012,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpInfo[] GetProcedures(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(eA.O("Executing procedure schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.O("Executing procedure schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4080,12 +4064,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(procedures == null) ? 0 : procedures.Length,
 							finished - started
@@ -4096,12 +4080,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4114,7 +4098,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(eA.O("Executing procedure parameters schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.O("Executing procedure parameters schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4168,12 +4152,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(parameters == null) ? 0 : parameters.Length,
 							finished - started
@@ -4184,12 +4168,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4202,7 +4186,7 @@ namespace ODataProvider
 
 			public override IndexInfo[] GetIndexes(string catalog, string schema, string table)
 			{
-				owner.WriteLog(eA.O("Executing indexes schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.O("Executing indexes schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -4256,12 +4240,12 @@ namespace ODataProvider
 					finished = ArrayHelper.O();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
 						{
 							(indexes == null) ? 0 : indexes.Length,
 							finished - started
@@ -4272,12 +4256,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						eA.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						eA.O("Error: {0}", new object[1]
+						LogMessages.O("Error: {0}", new object[1]
 						{
 							StringHelper.WL(ex)
 						})
@@ -4314,10 +4298,10 @@ namespace ODataProvider
 				return null;
 			}
 
-			private EvdeFen.Sql.TableInfo[] ListTableInfosCore(string catalog, string schema, string table, string[] tableTypes, mr kind)
+			private EvdeFen.Sql.TableInfo[] ListTableInfosCore(string catalog, string schema, string table, string[] tableTypes, TableListKind kind)
 			{
 				bool queryProvider = true;
-				bool isTables = kind == mr.A;
+				bool isTables = kind == TableListKind.A;
 
 				owner.settings.LoadFromConnection(owner);
 				SharePointConnection2.ConnectionSettings currentSettings = owner.settings;
@@ -4373,9 +4357,9 @@ namespace ODataProvider
 					EvdeFen.Sql.IDataAccess next = GetNext();
 					if (isTables)
 					{
-						if (next is Sz && useExtendedTables)
+						if (next is ITableTypeLister && useExtendedTables)
 						{
-							result.m(((Sz)next).ListTablesLogged(catalog, schema, table, tableTypes));
+							result.m(((ITableTypeLister)next).ListTablesLogged(catalog, schema, table, tableTypes));
 						}
 						else
 						{
@@ -4434,7 +4418,7 @@ namespace ODataProvider
 							tableName = StringHelper.GT(tableName);
 							changed = true;
 						}
-						if (currentSettings.ReturnViewsAsTables && kind == mr.V && !StringHelper.sN(tableType, "TABLE"))
+						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.sN(tableType, "TABLE"))
 						{
 							tableType = "TABLE";
 							changed = true;
@@ -4453,9 +4437,9 @@ namespace ODataProvider
 				// With ReturnViewsAsTables, a table listing also appends the views. Their type was
 				// turned into "TABLE" by the pass above in the recursive call, which runs with
 				// kind V.
-				if (currentSettings.ReturnViewsAsTables && kind == mr.A)
+				if (currentSettings.ReturnViewsAsTables && kind == TableListKind.A)
 				{
-					result.m(ListTableInfosCore(catalog, schema, table, tableTypes, mr.V));
+					result.m(ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.V));
 				}
 				return result.ToArray();
 			}
@@ -4610,8 +4594,8 @@ namespace ODataProvider
 			public EvdeFen.Sql.IProviderOptionsExtension ProviderOptionsExtension;
 			public EvdeFen.Sql.IDataTypeExtension DataTypeExtension;
 			public EvdeFen.Sql.IFunctionResolver FunctionResolverExtension;
-			public Ur BulkInfoColumns;
-			public bQ CapabilitySettings;
+			public IBulkInfoColumns BulkInfoColumns;
+			public ITableCapabilities CapabilitySettings;
 		}
 
 		internal sealed class ProviderCapabilities

@@ -6,23 +6,23 @@ namespace SharePointProvider {
 	/// XML_EXTRACT(xml, xpath [, separator]) returns the inner text of every node the XPath
 	/// selects, joined into one string.
 	/// </summary>
-	internal class XmlExtractFunction : Pj {
+	internal class XmlExtractFunction : FunctionBase {
 		public XmlExtractFunction() : base("XML_EXTRACT", 16, 2, 3) {
 		}
 		
 		override public System.Object Evaluate(System.Object[] objResults) {
 			this.G(objResults);
 			if (objResults[0] == null) {
-				throw MZ.b("Function", MZ.h("The parameter is not a valid value.", new object[0
+				throw FunctionErrors.b("Function", FunctionErrors.h("The parameter is not a valid value.", new object[0
 					]));
 			}
-			string xml = Pj.X.ToText(objResults[0], null);
-			string xpath = Pj.X.ToText(objResults[1], null);
+			string xml = FunctionBase.X.ToText(objResults[0], null);
+			string xpath = FunctionBase.X.ToText(objResults[1], null);
 			string separator = "";
 			// The separator argument is read only when all three arguments are present. A null or
 			// empty separator keeps the comma.
 			if (objResults.Length >= this.GetMaxArgs()) {
-				separator = Pj.X.ToText(objResults[2], null);
+				separator = FunctionBase.X.ToText(objResults[2], null);
 			}
 			ValueList values = new ValueList();
 			string delimiter = ",";
@@ -45,7 +45,7 @@ namespace SharePointProvider {
 				}
 				catch (Exception ex) {
 					// Parse and XPath errors are rethrown with the XPath appended to the message.
-					throw MZ.b("Function", MZ.h("{0}  For xpath = {1}.", CamlHelpers.Yk
+					throw FunctionErrors.b("Function", FunctionErrors.h("{0}  For xpath = {1}.", CamlHelpers.Yk
 						(ex), xpath));
 				}
 			}

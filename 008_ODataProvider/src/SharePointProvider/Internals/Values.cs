@@ -65,11 +65,11 @@ namespace SharePointProvider
 	/// A function with its name, result type and argument counts: lineage A's DynamicFunction, under
 	/// the name lineage B's functions give it. X converts their argument values.
 	/// </summary>
-	internal abstract class Pj : ODataProvider.DynamicFunction
+	internal abstract class FunctionBase : ODataProvider.DynamicFunction
 	{
 		public static readonly ValueConverter X = new ValueConverter();
 
-		protected Pj(string name, int returnType, int minArgs, int maxArgs) : base(name, returnType, minArgs, maxArgs) { }
+		protected FunctionBase(string name, int returnType, int minArgs, int maxArgs) : base(name, returnType, minArgs, maxArgs) { }
 
 		/// <summary>No result binding: the value's type is the function's return type.</summary>
 		public override EvdeFen.Sql.IFunctionArg Prepare(EvdeFen.Sql.IFunctionArg[] args) { return null; }
@@ -79,12 +79,12 @@ namespace SharePointProvider
 		{
 			int count = args == null ? 0 : args.Length;
 			if (count < GetMinArgs() || count > GetMaxArgs())
-				throw MZ.b("Function", MZ.h("The function {0} takes {1} to {2} arguments; {3} given.", GetName(), GetMinArgs(), GetMaxArgs(), count));
+				throw FunctionErrors.b("Function", FunctionErrors.h("The function {0} takes {1} to {2} arguments; {3} given.", GetName(), GetMinArgs(), GetMaxArgs(), count));
 		}
 	}
 
 	/// <summary>The errors the functions raise: a source and a formatted message.</summary>
-	internal static class MZ
+	internal static class FunctionErrors
 	{
 		public static Exception b(string source, string message)
 		{
