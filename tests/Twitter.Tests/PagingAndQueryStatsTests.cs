@@ -8,7 +8,7 @@ using Xunit;
 
 namespace Twitter.Tests
 {
-    public class MendTests
+    public class PagingAndQueryStatsTests
     {
         private sealed class Rows : IRowReceiver
         {
