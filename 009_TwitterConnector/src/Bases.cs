@@ -5,7 +5,7 @@ namespace Twitter.Connector
     /// <summary>
     /// The three block kinds a subclass names (BlockType sets them to 0, 1 and 2).
     /// </summary>
-    internal abstract class GIV
+    internal abstract class BlockTypeBase
     {
         protected internal static int Y;
         protected internal static int o;
@@ -15,7 +15,7 @@ namespace Twitter.Connector
     /// <summary>
     /// The three states a subclass names (StreamState sets them to 0, 1 and 2).
     /// </summary>
-    internal abstract class Exz
+    internal abstract class StreamStateBase
     {
         protected internal static int g;
         protected internal static int N;
@@ -25,7 +25,7 @@ namespace Twitter.Connector
     /// <summary>
     /// Orders items of T; a subclass compares two items and reads the column name of one.
     /// </summary>
-    internal abstract class kb<T> : IComparer<T>
+    internal abstract class ColumnNameComparer<T> : IComparer<T>
     {
         public abstract int Compare(T a, T c);
 

@@ -1,6 +1,6 @@
 namespace Twitter.Connector
 {
-  internal sealed class BlockType : GIV
+  internal sealed class BlockType : BlockTypeBase
   {
     static BlockType()
     {

@@ -12,7 +12,7 @@ namespace Twitter.Connector
   /// <summary>
   /// Orders rows by their "ColumnName" value using culture-sensitive string comparison.
   /// </summary>
-  internal class RowComparer : kb<ExecutionContext2>
+  internal class RowComparer : ColumnNameComparer<ExecutionContext2>
   {
 		public override int Compare(ExecutionContext2 a, ExecutionContext2 c)
     {

@@ -1,6 +1,6 @@
 namespace Twitter.Connector
 {
-  internal sealed class StreamState : Exz
+  internal sealed class StreamState : StreamStateBase
   {
     /// <summary>
     /// Assigns fixed values 0, 1 and 2 to the inherited fields g, N and B.
