@@ -1,4 +1,4 @@
-// The archive writer TrackingWriter is built on (Eoy, Ekn, Eom and the writer f it hands each
+// The archive writer TrackingWriter is built on (ArchiveWriterBase, IArchiveWriter, ArchiveEntry and the writer f it hands each
 // call to), which isn't in the first commit: a ZIP archive written over System.IO.Compression,
 // as 004's zip writers are. The archive may start at an offset in its file (an archive behind a
 // prefix written elsewhere): its header offsets then count from the file's start.
@@ -11,24 +11,24 @@ using System.Text;
 namespace Twitter.Connector
 {
     /// <summary>An entry of the archive: its name and time.</summary>
-    internal class Eom
+    internal class ArchiveEntry
     {
         internal string Name;
         internal DateTime Time = DateTime.Now;
 
-        public Eom(string name)
+        public ArchiveEntry(string name)
         {
             Name = name;
         }
     }
 
     /// <summary>What an archive writer offers its callers.</summary>
-    internal interface Ekn
+    internal interface IArchiveWriter
     {
         void SetBufferingEnabled(bool c);
         void SetStreamingEnabled(bool c);
         void CompleteWriting();
-        void AddEntry(Eom c);
+        void AddEntry(ArchiveEntry c);
         void WriteBytes(byte[] bytes, int offset, int length);
         void WriteLength(int x);
         void SetLevel(int i);
@@ -39,7 +39,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>Checks an archive offset.</summary>
-    internal static class cwv
+    internal static class ArchiveOffsetCheck
     {
         public static void G(long offset)
         {
@@ -63,7 +63,7 @@ namespace Twitter.Connector
     /// The base of an archive writer: its inner writer (f) over the target stream, the offset to
     /// start the archive at before the next entry (l, 0 for none) and the offsets taken (q).
     /// </summary>
-    internal class Eoy
+    internal class ArchiveWriterBase
     {
         internal ArchiveOutput f = new ArchiveOutput();
         internal long l;
@@ -135,7 +135,7 @@ namespace Twitter.Connector
             archive = new ZipArchive(new OffsetStream(output, offset, streaming), ZipArchiveMode.Create, true, Encoding.UTF8);
         }
 
-        public void uD(Eom next)
+        public void uD(ArchiveEntry next)
         {
             vg();
             q();

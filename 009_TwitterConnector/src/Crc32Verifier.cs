@@ -1,6 +1,6 @@
 namespace Twitter.Connector
 {
-  internal sealed class Crc32Verifier : Err
+  internal sealed class Crc32Verifier : ChecksumInflaterStream
   {
     static Crc32Verifier()
     {

@@ -11,7 +11,7 @@ namespace Twitter.Connector
     /// reads the trailer with Y and r) and VerifyAndFinish. G is a checksum known before the data
     /// (0: none), B is set once finished, ctu makes finishing also finish the output.
     /// </summary>
-    internal abstract class Err : Stream
+    internal abstract class ChecksumInflaterStream : Stream
     {
         protected static int j;
         protected internal System.IO.Hashing.Crc32 e = new System.IO.Hashing.Crc32();

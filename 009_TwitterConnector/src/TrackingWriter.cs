@@ -1,6 +1,6 @@
 namespace Twitter.Connector
 {
-  internal sealed class TrackingWriter : Eoy, Ekn
+  internal sealed class TrackingWriter : ArchiveWriterBase, IArchiveWriter
   {
 		public void SetBufferingEnabled(bool c)
     {
@@ -19,13 +19,13 @@ namespace Twitter.Connector
 			this.f.WH();
     }
 
-		public void AddEntry(Eom c)
+		public void AddEntry(ArchiveEntry c)
     {
       // A pending offset in l is written once before the next entry, then cleared so it is not
       // written again.
       if (this.l != 0L)
       {
-        cwv.G(this.l);
+        ArchiveOffsetCheck.G(this.l);
         this.q.l(this.l);
 				this.f.uW(this.l);
 				this.f.q();
