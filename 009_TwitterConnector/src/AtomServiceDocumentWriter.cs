@@ -5,7 +5,7 @@ namespace Twitter.Connector
     /// <summary>
 	/// Base class for OData services file
 	/// </summary>
-	internal class AtomServiceDocumentWriter : xPl
+	internal class AtomServiceDocumentWriter : ServiceDocumentWriter
 	{
 		/// <summary>
 		/// Writes last part of results
@@ -101,7 +101,7 @@ namespace Twitter.Connector
                     this.BaseUri = StringHelper2.N(this.BaseUri, 0, x1 + 4) + "/";
                 }
 
-				string db = xmo.o(SessionFactory.M());
+				string db = RequestDatabase.o(SessionFactory.M());
 				if (!StringHelper.Ry(db))
 				{
 					this.BaseUri = this.BaseUri + "@" + db + "/";

@@ -26,7 +26,7 @@ namespace Twitter.Connector
 		public Provider Provider = null;
 		internal string Prefix = "";
 		internal BinaryBlob Handler = null;
-		internal xmz Pipeline = null;
+		internal OperationCaller Pipeline = null;
 		internal ItemBag Locals = new ItemBag();
 		private ItemBag objects = new ItemBag();
 		private DataSource dataSource = null;

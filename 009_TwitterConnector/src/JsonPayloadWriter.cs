@@ -7,7 +7,7 @@ namespace Twitter.Connector
     /// <summary>
 	/// REST response wrapper for OData JSON
 	/// </summary>
-	internal class JsonPayloadWriter : xwn
+	internal class JsonPayloadWriter : ODataFeedWriter
 	{
         public static string MetadataKey = "__metadata";
         public static string UriPropertyName = "uri";
@@ -56,9 +56,9 @@ namespace Twitter.Connector
 				F.Ft(callback).Ft("(");
 			}
 
-			if (this.r >= xwn.bml)
+			if (this.r >= ODataFeedWriter.bml)
 			{
-				if (this.r >= xwn.P)
+				if (this.r >= ODataFeedWriter.P)
 				{
 					F.Ft("{\"@odata.context\":\"");
 				}
@@ -70,7 +70,7 @@ namespace Twitter.Connector
 				
 				string inlinecount = "";
 				string count = ApiClient.yO("odata:return_count", true);
-				if (this.r < xwn.P)
+				if (this.r < ODataFeedWriter.P)
 				{
 					String rtcount = ApiClient.yO("odata:inlinecount", true);
 					if (StringHelper.PG(rtcount, "allpages"))
@@ -93,7 +93,7 @@ namespace Twitter.Connector
 			}
             else
             {
-                if (this.r == xwn.N)
+                if (this.r == ODataFeedWriter.N)
                 {
                     F.Ft("{\r\n");
                     F.Ft("");
@@ -133,9 +133,9 @@ namespace Twitter.Connector
 
             if (W)
             {
-                if (this.r >= xwn.bml)
+                if (this.r >= ODataFeedWriter.bml)
                 {
-                    if (this.r >= xwn.P)
+                    if (this.r >= ODataFeedWriter.P)
                     {
                         F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/$entity\"");
                     }
@@ -151,7 +151,7 @@ namespace Twitter.Connector
                 }
             }
 
-            if (this.r < xwn.bml)
+            if (this.r < ODataFeedWriter.bml)
             {
                 WriteMetadata(entityUri, entityTypeName, "");
             }
@@ -186,7 +186,7 @@ namespace Twitter.Connector
                     // is one
                     count = 1;
                 }
-                if (this.r < xwn.bml)
+                if (this.r < ODataFeedWriter.bml)
                 {
                     this.q();
                 }
@@ -220,7 +220,7 @@ namespace Twitter.Connector
                 {
                     bm.Ft("{");
 
-                    if (this.r < xwn.bml)
+                    if (this.r < ODataFeedWriter.bml)
                     {
                         string key = pRow.l(tablename + "_key", (c + 1));
                         if (!StringHelper.Ry(key))
@@ -288,7 +288,7 @@ namespace Twitter.Connector
                         F.Ft("null");
                     }
 				}
-				if (this.r > xwn.L)
+				if (this.r > ODataFeedWriter.L)
 				{
 					this.q();
 				}
@@ -300,7 +300,7 @@ namespace Twitter.Connector
 			while (i.LH())
 			{
 				string key = (string)i.Lg();
-				xwn.kJ kv = p(key);
+				ODataFeedWriter.FeedColumn kv = p(key);
 
 				string tableName = StringHelper.Rp(kv.Y);
 				if (base.D.M() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
@@ -317,7 +317,7 @@ namespace Twitter.Connector
 					srsrow = pRow.yQ(tableName, true); // metadata table name
 				}
 
-				if (this.r < xwn.bml || foundOne)
+				if (this.r < ODataFeedWriter.bml || foundOne)
 				{
 					this.q();
 				}
@@ -337,7 +337,7 @@ namespace Twitter.Connector
 				RemoveTrailingComma(F); // clear out the last comma 
 			}
 
-			if (W && this.r <= xwn.L)
+			if (W && this.r <= ODataFeedWriter.L)
 			{
 				F.Ft("}");
 			}
@@ -362,7 +362,7 @@ namespace Twitter.Connector
                 return;
 			if (!W)
 			{
-				if (this.r >= xwn.bml)
+				if (this.r >= ODataFeedWriter.bml)
 				{
 					string nexturl = U(pResultset);
 					if (Helpers.X(nexturl))
@@ -372,7 +372,7 @@ namespace Twitter.Connector
 					else
 					{
 						F.Ft("],\r\n");
-						if (this.r >= xwn.P)
+						if (this.r >= ODataFeedWriter.P)
 						{
 							F.Ft("\"@odata.nextLink\":\"");
 						}
@@ -386,7 +386,7 @@ namespace Twitter.Connector
 				else
 				{
 					F.Ft("\r\n]");
-					if (this.r == xwn.N)
+					if (this.r == ODataFeedWriter.N)
 					{
 						F.Ft("}");
 					}

@@ -61,11 +61,11 @@ namespace Twitter.Connector
         // Write the service definition
 		protected internal override void WriteServiceHeader(String pDefaultName)
 		{
-			if (this.r >= xPl.P)
+			if (this.r >= ServiceDocumentWriter.P)
 			{
 				F.Ft("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
 			}
-			else if (this.r > xPl.L)
+			else if (this.r > ServiceDocumentWriter.L)
 			{
 				F.Ft("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
 			}
@@ -79,7 +79,7 @@ namespace Twitter.Connector
 
 		protected internal override void WriteWorkspaceEnd()
 		{
-			if (this.r > xPl.L)
+			if (this.r > ServiceDocumentWriter.L)
 			{
 				F.Ft("]}");
 			}

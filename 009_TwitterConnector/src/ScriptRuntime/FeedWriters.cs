@@ -1,5 +1,5 @@
 // Stand-in for the script server runtime that isn't in the first commit: the OData feed writer
-// (xwn) and service document writer (xPl) bases of JsonPayloadWriter and AtomServiceDocumentWriter.
+// (ODataFeedWriter) and service document writer (ServiceDocumentWriter) bases of JsonPayloadWriter and AtomServiceDocumentWriter.
 // They take the context's output items one by one (Is) and hand them to the subclass's steps;
 // the names and settings they read come from the context's output item (odata:*).
 using System;
@@ -7,15 +7,15 @@ using System;
 namespace Twitter.Connector
 {
     /// <summary>Writes the rows of one entity set as an OData feed, or one entry (W).</summary>
-    internal class xwn : BaseHandler, IStepHandler
+    internal class ODataFeedWriter : BaseHandler, IStepHandler
     {
         /// <summary>A column's output name and its type.</summary>
-        internal sealed class kJ
+        internal sealed class FeedColumn
         {
             internal string Y;
             internal string o;
 
-            public kJ(string name, string type)
+            public FeedColumn(string name, string type)
             {
                 Y = name;
                 o = type;
@@ -40,7 +40,7 @@ namespace Twitter.Connector
         internal bool l = false;
         /// <summary>Every column of a row is written (else only those of bna).</summary>
         internal bool bnc = true;
-        /// <summary>The columns to write: name to kJ.</summary>
+        /// <summary>The columns to write: name to FeedColumn.</summary>
         internal ItemBag bna = new ItemBag();
         /// <summary>Selected fields of each expanded table (StringCollection), and the tables asked for.</summary>
         internal ItemBag A = new ItemBag();
@@ -70,7 +70,7 @@ namespace Twitter.Connector
                 bnc = false;
                 foreach (string column in select.Split(','))
                     if (column.Trim().Length > 0)
-                        bna.E(column.Trim(), new kJ(column.Trim(), "string"));
+                        bna.E(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
             string expand = ApiClient.h("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
@@ -128,10 +128,10 @@ namespace Twitter.Connector
                 C.Ft("(").Ft(key).Ft(")");
         }
 
-        /// <summary>The column of a name: its kJ, or the name itself as a string.</summary>
-        protected internal kJ p(string name)
+        /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
+        protected internal FeedColumn p(string name)
         {
-            return (kJ)bna.q(name) ?? new kJ(name, "string");
+            return (FeedColumn)bna.q(name) ?? new FeedColumn(name, "string");
         }
 
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
@@ -176,7 +176,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>Writes the service document: one entry a collection the context hands on (WriteResourceEntry).</summary>
-    internal class xPl : BaseHandler, IStepHandler
+    internal class ServiceDocumentWriter : BaseHandler, IStepHandler
     {
         /// <summary>The service's name.</summary>
         internal string bmv = "Default";

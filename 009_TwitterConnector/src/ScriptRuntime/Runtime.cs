@@ -178,7 +178,7 @@ namespace Twitter.Connector
     /// the operation registered under the name runs on the input and the data source's objects
     /// (connection, state store, ...), its rows go to the receiver.
     /// </summary>
-    internal class xmz
+    internal class OperationCaller
     {
         public void m(string name, Item input, IRowReceiver receiver, Item output, Item meta, DataSource source)
         {
@@ -196,7 +196,7 @@ namespace Twitter.Connector
     {
         internal Provider Provider = new Provider();
         internal Compiler Compiler = new Compiler();
-        internal xmz Calls = new xmz();
+        internal OperationCaller Calls = new OperationCaller();
         internal string Prefix = "";
 
         public Provider C()
@@ -209,7 +209,7 @@ namespace Twitter.Connector
             return Compiler;
         }
 
-        public xmz r()
+        public OperationCaller r()
         {
             return Calls;
         }
@@ -359,7 +359,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>The database a request names (its "@db" part).</summary>
-    internal static class xmo
+    internal static class RequestDatabase
     {
         public static string o(QueryResult request)
         {
