@@ -89,7 +89,7 @@ namespace Twitter.Connector {
 
 
         public IQueryEvaluationResult CanExecute(SQLQuery query) {
-            IQueryEvaluationResult ret = new FC(query);
+            IQueryEvaluationResult ret = new MetadataEvaluationResult(query);
 
             return ret;
         }
@@ -173,7 +173,7 @@ namespace Twitter.Connector {
             // Any statement other than SELECT is rejected with status 400 before anything is
             // bound.
             if (parser.GetSelect() == null) {
-                throw hC.B(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.B(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             SqlQueryStatement stmt = parser.GetSelect();
@@ -195,9 +195,9 @@ namespace Twitter.Connector {
                 Fu visitor = new Fu(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
                 stmt.Accept(visitor);
             }
-            // When oo.G accepts the mask, an empty result shaped by the statement is returned
+            // When ExecutionModes.G accepts the mask, an empty result shaped by the statement is returned
             // before any criteria values are read or rows are built.
-            if (oo.G(resultMask)) {
+            if (ExecutionModes.G(resultMask)) {
                 return new VS(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
             }
 
@@ -410,7 +410,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (catalogs != null) {
                 foreach (CatalogInfo info in catalogs) {
-                    ExecutionContext2 col = yh.o();
+                    ExecutionContext2 col = MetadataRows.o();
                     col.eP("CatalogName", info.GetCatalogName());
                     if (customizedCols != null) {
                         foreach (CustomColumnMapping map in customizedCols) {
@@ -434,7 +434,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (schemas != null) {
                 foreach (SchemaInfo info in schemas) {
-                    ExecutionContext2 col = yh.o();
+                    ExecutionContext2 col = MetadataRows.o();
                     col.eP("CatalogName", info.GetCatalogName());
                     col.eP("SchemaName", info.GetSchemaName());
                     ret.Add(col);
@@ -482,7 +482,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < tables.i(); i++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 var info = tables.a(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
@@ -532,7 +532,7 @@ namespace Twitter.Connector {
 
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
-                        ExecutionContext2 col = yh.o();
+                        ExecutionContext2 col = MetadataRows.o();
                         col.eP("Id", row.LL(StringHelper.Ry(key) ? "Id" : key));
                         col.eP("Batch", batch);
                         col.eP("Operation", operation);
@@ -569,7 +569,7 @@ namespace Twitter.Connector {
                         // -1 marks a missing key column, and in that case no Id is written.
                         int id = StringHelper.Ry(key) ? -1 : meta.q(key, null);
                         while (reader.Next()) {
-                            ExecutionContext2 col = yh.o();
+                            ExecutionContext2 col = MetadataRows.o();
                             if (id > -1) {
                                 col.eP("Id", (string)reader.GetValue(id, 16));
                             }
@@ -613,7 +613,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < indexes.i(); i++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 EvdeFen.Sql.IndexInfo index = indexes.l(i);
                 col.eP("CatalogName", index.GetCatalogName());
                 col.eP("SchemaName", index.GetSchemaName());
@@ -648,7 +648,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < views.i(); i++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 TableInfo info = views.a(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
@@ -800,11 +800,11 @@ namespace Twitter.Connector {
             // The PseudoColumns connection property lists, per table, which pseudo columns appear
             // in ordinary listings.
             var pseudoStr = this.connection.GetConnectionProperty("PseudoColumns");
-            var pseudoColumns = Fj.w(pseudoStr, tbname);
+            var pseudoColumns = ColumnFactory.w(pseudoStr, tbname);
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             for (int index = 0; index < cols.i(); index++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 ColumnInfo col2 = cols.N(index);
 
                 // filter check, columns
@@ -816,7 +816,7 @@ namespace Twitter.Connector {
                         continue;
                     }
                 } else {
-                    if (isPsuedoColumn && !Fj.T(pseudoColumns, col2.GetColumnName())) {
+                    if (isPsuedoColumn && !ColumnFactory.T(pseudoColumns, col2.GetColumnName())) {
                         continue;
                     }
                 }
@@ -841,7 +841,7 @@ namespace Twitter.Connector {
                 // The data type extension's name wins. The generic type name is only used when the
                 // extension is absent or returns nothing.
                 if (StringHelper.Ry(datatypename)) {
-                    datatypename = IC.V(datatype);
+                    datatypename = DataTypeNames.V(datatype);
                 }
                 col.eP("DataTypeName", datatypename);
                 // Length, NumericScale and NumericPrecision are omitted when the source reports
@@ -933,7 +933,7 @@ namespace Twitter.Connector {
         private static IResultSink<ExecutionContext2> BuildPrimaryKeyRows(ColumnInfo[] pkcols) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (var col in pkcols) {
-                ExecutionContext2 row = yh.o();
+                ExecutionContext2 row = MetadataRows.o();
                 row.eP("CatalogName", col.GetCatalogName());
                 row.eP("SchemaName", col.GetSchemaName());
                 row.eP("TableName", col.GetTableName());
@@ -984,7 +984,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> BuildForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] columns, string fktype) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (EvdeFen.Sql.ForeignKeyInfo col in columns) {
-                ExecutionContext2 row = yh.o();
+                ExecutionContext2 row = MetadataRows.o();
 
                 row.eP("CatalogName", col.GetFkCatalogName());
                 row.eP("SchemaName", col.GetFkSchemaName());
@@ -1028,7 +1028,7 @@ namespace Twitter.Connector {
             }
             rows = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < procs.i(); i++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 EvdeFen.Sql.SpInfo row = procs.a(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
@@ -1060,7 +1060,7 @@ namespace Twitter.Connector {
             }
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < aprams.i(); i++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 EvdeFen.Sql.SpParameterInfo row = aprams.Y(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
@@ -1103,7 +1103,7 @@ namespace Twitter.Connector {
         /// null when no start time is set.
         /// </summary>
         private static ExecutionContext2 BuildQueryStatsRow(mm task) {
-            ExecutionContext2 col = yh.o();
+            ExecutionContext2 col = MetadataRows.o();
             col.eP("Id", task.t);
             col.eP("ConnectionId", task.b);
             col.eP("Sql", task.P);
@@ -1130,7 +1130,7 @@ namespace Twitter.Connector {
             task.r(parsed);
 
             while (task.B()) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.o();
                 col.eP("ReplicateId", task.q());
                 col.eP("Query", task.N());
                 col.eP("Source", task.U());
@@ -1168,11 +1168,11 @@ namespace Twitter.Connector {
                     sysCatalogsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysCatalogsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysCatalogsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                     EnsureCustomCatalogs();
                     if (customCatalogs != null) {
                         foreach (CustomColumnMapping map in customCatalogs) {
-                            sysCatalogsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysCatalogsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1188,8 +1188,8 @@ namespace Twitter.Connector {
                     sysSchemasColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSchemasColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSchemasColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1203,19 +1203,19 @@ namespace Twitter.Connector {
                     sysTablesViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     var count = 0;
 
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     // Merges the custom table and view columns, deduplicated by output name. The
                     // result is appended after the six fixed columns.
                     customTablesViews = GetTablesViewsCustomColumns();
                     if (customTablesViews != null) {
                         foreach (CustomColumnMapping map in customTablesViews) {
-                            sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
 
@@ -1239,16 +1239,16 @@ namespace Twitter.Connector {
                     sysTablesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
 
                     EnsureCustomTables();
                     if (customTables != null) {
                         foreach (CustomColumnMapping map in customTables) {
-                            sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1264,17 +1264,17 @@ namespace Twitter.Connector {
                     sysViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     EnsureCustomViews();
                     if (customViews != null) {
                         foreach (CustomColumnMapping map in customViews) {
-                            sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1290,16 +1290,16 @@ namespace Twitter.Connector {
                     sysInformationColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1338,34 +1338,34 @@ namespace Twitter.Connector {
         private static void AddColumnMetadata(IResultSink<EvdeFen.Sql.ColumnInfo> cols, string catalog, string schema, string tablename, IResultSink<CustomColumnMapping> customizedCols) {
             int count = 0;
 
-            cols.Add(Fj.L(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
             var customizedMetadata = new ItemBag();
             // IsPseudoColumn carries extra info marking it as a pseudo column itself. For that
-            // reason it is built with Fj.t rather than Fj.L.
+            // reason it is built with ColumnFactory.t rather than ColumnFactory.L.
             customizedMetadata.E("IsPseudoColumn", "true");
-            cols.Add(Fj.t(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
+            cols.Add(ColumnFactory.t(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
 
             if (customizedCols != null) {
                 foreach (CustomColumnMapping map in customizedCols) {
-                    cols.Add(Fj.L(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    cols.Add(ColumnFactory.L(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
         }
@@ -1376,10 +1376,10 @@ namespace Twitter.Connector {
                     sysIdentityColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1393,16 +1393,16 @@ namespace Twitter.Connector {
                     sysIndexesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1416,11 +1416,11 @@ namespace Twitter.Connector {
                     sysProceduresColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1434,21 +1434,21 @@ namespace Twitter.Connector {
                     sysProcedureParametersColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1462,18 +1462,18 @@ namespace Twitter.Connector {
                     sysKeyColumnsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1489,18 +1489,18 @@ namespace Twitter.Connector {
 
                     // The foreign key layout declares its columns under the sys_keycolumns table
                     // name, and its columns match that layout.
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1514,16 +1514,16 @@ namespace Twitter.Connector {
                     sysConnectionPropsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1537,8 +1537,8 @@ namespace Twitter.Connector {
                     sysSqlInfoColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSqlInfoColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSqlInfoColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1552,12 +1552,12 @@ namespace Twitter.Connector {
                     sysQueryStatsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1571,16 +1571,16 @@ namespace Twitter.Connector {
                     sysSyncStatusColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1594,8 +1594,8 @@ namespace Twitter.Connector {
                     sysOptionsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysOptionsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysOptionsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
             ColumnSource ret = new ColumnSource(sysOptionsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1698,7 +1698,7 @@ namespace Twitter.Connector {
                 }
                 bool matches = false;
                 if (StringHelper2.V(op, "LIKE")) {
-                    matches = Ca.Y(cell, StringHelper.RS(value));
+                    matches = LikePattern.Y(cell, StringHelper.RS(value));
                 } else if (op.Equals("=")) {
                     matches = StringHelper2.V(cell, value);
                 }
@@ -1745,7 +1745,7 @@ namespace Twitter.Connector {
 
         private IResultSink<ExecutionContext2> GetInformationRows() {
             var rows = new IResultSink<ExecutionContext2>();
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.o();
             row.eP("Product", ProviderInfo.GetConnectionValue("Product"));
             row.eP("Version", ProviderInfo.GetConnectionValue("Version"));
             row.eP("Datasource", ProviderInfo.GetConnectionValue("Datasource"));
@@ -1949,14 +1949,14 @@ namespace Twitter.Connector {
         }
 
         private static ExecutionContext2 CreateSqlInfoRow(string name, string value) {
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.o();
             row.eP("NAME", name);
             row.eP("VALUE", value);
             return row;
         }
 
         private static ExecutionContext2 CreateOptionRow(string name, string value) {
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.o();
             row.eP("Name", name);
             row.eP("Value", value);
             return row;
@@ -2036,10 +2036,10 @@ namespace Twitter.Connector {
 
             var values = new string[expressions.Length];
             for (int j = 0; j < expressions.Length; j++) {
-                if (lr.B(expressions[j])) {
+                if (ParameterExpressions.B(expressions[j])) {
                     QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
                     if (queryParameter == null) {
-                        throw hC.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
+                        throw MetadataErrors.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
                     }
                     values[j] = queryParameter.GetValueAsString();
                     continue;
@@ -2094,10 +2094,10 @@ namespace Twitter.Connector {
                 return null;
             }
 
-            if (lr.B(expr)) {
+            if (ParameterExpressions.B(expr)) {
                 QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expr).GetParameterName());
                 if (queryParameter == null) {
-                    throw hC.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
+                    throw MetadataErrors.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
                 }
                 return queryParameter.GetValueAsString();
             }

@@ -9,13 +9,13 @@ using EvdeFen.Sql;
 namespace Twitter.Connector
 {
     /// <summary>The metadata tables answer a whole query themselves: the result is complete.</summary>
-    internal sealed class FC : QueryEvaluationResult
+    internal sealed class MetadataEvaluationResult : QueryEvaluationResult
     {
-        public FC(SQLQuery query) : base(query) { }
+        public MetadataEvaluationResult(SQLQuery query) : base(query) { }
     }
 
     /// <summary>The errors of the metadata tables: B makes one with its HTTP-like code.</summary>
-    internal static class hC
+    internal static class MetadataErrors
     {
         public static ConnectorException B(int code, string message)
         {
@@ -24,19 +24,19 @@ namespace Twitter.Connector
     }
 
     /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly, 2).</summary>
-    internal static class oo
+    internal static class ExecutionModes
     {
         public static bool G(int behavior) { return (behavior & 2) != 0; }
     }
 
     /// <summary>Makes an empty row of a metadata table (o).</summary>
-    internal static class yh
+    internal static class MetadataRows
     {
         public static ExecutionContext2 o() { return new RecordAdapter(); }
     }
 
     /// <summary>The type name of an engine data type, as schema scripts write it (V).</summary>
-    internal static class IC
+    internal static class DataTypeNames
     {
         public static string V(int dataType)
         {
@@ -58,7 +58,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case (Y).</summary>
-    internal static class Ca
+    internal static class LikePattern
     {
         public static bool Y(string value, string pattern)
         {
@@ -78,7 +78,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>Whether an expression is a parameter (@name) (B).</summary>
-    internal static class lr
+    internal static class ParameterExpressions
     {
         public static bool B(SqlExpression expression)
         {
@@ -103,7 +103,7 @@ namespace Twitter.Connector
     /// the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs that name a
     /// table, T tells whether a column is among them.
     /// </summary>
-    internal static class Fj
+    internal static class ColumnFactory
     {
         public static ColumnInfo L(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
@@ -186,7 +186,7 @@ namespace Twitter.Connector
 
         public void J(int matchType, string pattern, string field)
         {
-            items.RemoveAll(item => matchType == 5 ? !Ca.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
+            items.RemoveAll(item => matchType == 5 ? !LikePattern.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
         }
 
         public int i() { return items.Count; }
@@ -474,7 +474,7 @@ namespace Twitter.Connector
         public void Visit(SqlColumn column)
         {
             if (column is SqlGeneralColumn && resolver.Find(table, column.GetColumnName()) == null)
-                throw hC.B(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
+                throw MetadataErrors.B(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
         }
     }
 

@@ -15,7 +15,7 @@ namespace Twitter.Connector
         /// <summary>A name as the connection keeps its properties: lower case.</summary>
         public static string Rp(string s) { return s == null ? null : s.ToLowerInvariant(); }
 
-        /// <summary>The LIKE pattern of a filter value, as Ca matches it.</summary>
+        /// <summary>The LIKE pattern of a filter value, as LikePattern matches it.</summary>
         public static string RS(string s) { return s; }
 
         /// <summary>
