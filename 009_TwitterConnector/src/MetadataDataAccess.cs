@@ -455,12 +455,12 @@ namespace Twitter.Connector {
         /// option settings.
         /// </summary>
         private IResultSink<ExecutionContext2> GetTableRows(string catalog, string scname, string tbname, string[] tableTypes, IResultSink<CustomColumnMapping> customizedCols) {
-            var filter = new oq();
+            var filter = new TableListOptions();
             filter.J = this.connection.bO(DbOptions.ExpandCatalogSchemas, true);
             filter.g = false;
             filter.R = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
 
-            yy tables = null;
+            TableList tables = null;
             try {
                 if (TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(DbOptions.CustomizedTableTypes, null) != null) {
                     tables = this.connection.w(catalog, scname, tbname, tableTypes, filter);
@@ -601,7 +601,7 @@ namespace Twitter.Connector {
         /// Lists indexes. Boolean, type and ordinal values are written as their string form.
         /// </summary>
         private IResultSink<ExecutionContext2> GetIndexRows(string catalog, string scname, string tbname) {
-            Pq indexes = null;
+            IndexList indexes = null;
             indexes = this.connection.w(catalog, scname, tbname);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -636,7 +636,7 @@ namespace Twitter.Connector {
         /// VIEW.
         /// </summary>
         private IResultSink<ExecutionContext2> GetViewRows(string catalog, string scname, string tbname, IResultSink<CustomColumnMapping> customizedCols) {
-            yy views = null;
+            TableList views = null;
             views = this.connection.T(catalog, scname, tbname); 
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -672,7 +672,7 @@ namespace Twitter.Connector {
         /// columns, then custom view columns.
         /// </summary>
         private IResultSink<ExecutionContext2> GetTablesViewsRows(string catalog, string scname, string tbname) {
-            yy views = null;
+            TableList views = null;
             views = this.connection.M(catalog, scname, tbname, false);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -771,7 +771,7 @@ namespace Twitter.Connector {
                     this.connection.bQ(ErrorFormatter.r(e), 1);
                 }
             } else {
-                oT description = new oT();
+                ColumnListOptions description = new ColumnListOptions();
                 description.U = true;
                 description.B = false;
                 description.C = true;
@@ -1016,7 +1016,7 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureRows(string catalog, string scname, string spname, string ptype) {
             IResultSink<ExecutionContext2> rows = null;
-            yq procs = this.connection.o(catalog, scname, spname, false);
+            ProcedureList procs = this.connection.o(catalog, scname, spname, false);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 procs.J(5, this.schemaNamePattern, "SchemaName");
             }
@@ -1045,7 +1045,7 @@ namespace Twitter.Connector {
         /// filters on the parameter name.
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureParameterRows(string catalog, string scname, string spname, string pname) {
-            yT aprams = this.connection.r(catalog, scname, spname);
+            ProcedureParameterList aprams = this.connection.r(catalog, scname, spname);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 aprams.J(5, this.schemaNamePattern, "SchemaName");
             }

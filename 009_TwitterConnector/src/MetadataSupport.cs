@@ -206,9 +206,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>Tables and views (a gives one).</summary>
-    internal sealed class yy : MetadataList<TableInfo>
+    internal sealed class TableList : MetadataList<TableInfo>
     {
-        public yy(TableInfo[] tables) : base(tables) { }
+        public TableList(TableInfo[] tables) : base(tables) { }
         public TableInfo a(int index) { return items[index]; }
         internal void Add(TableInfo[] tables) { items.AddRange(tables ?? new TableInfo[0]); }
         internal void RemoveHidden() { items.RemoveAll(t => t.GetIsHidden()); }
@@ -226,9 +226,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>Indexes (l gives one).</summary>
-    internal sealed class Pq : MetadataList<IndexInfo>
+    internal sealed class IndexList : MetadataList<IndexInfo>
     {
-        public Pq(IndexInfo[] indexes) : base(indexes) { }
+        public IndexList(IndexInfo[] indexes) : base(indexes) { }
         public IndexInfo l(int index) { return items[index]; }
 
         protected override string Field(IndexInfo t, string field)
@@ -244,9 +244,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>Procedures (a gives one).</summary>
-    internal sealed class yq : MetadataList<SpInfo>
+    internal sealed class ProcedureList : MetadataList<SpInfo>
     {
-        public yq(SpInfo[] procedures) : base(procedures) { }
+        public ProcedureList(SpInfo[] procedures) : base(procedures) { }
         public SpInfo a(int index) { return items[index]; }
 
         protected override string Field(SpInfo t, string field)
@@ -262,9 +262,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>Procedure parameters (Y gives one; ColumnName is the parameter's name).</summary>
-    internal sealed class yT : MetadataList<SpParameterInfo>
+    internal sealed class ProcedureParameterList : MetadataList<SpParameterInfo>
     {
-        public yT(SpParameterInfo[] parameters) : base(parameters) { }
+        public ProcedureParameterList(SpParameterInfo[] parameters) : base(parameters) { }
         public SpParameterInfo Y(int index) { return items[index]; }
 
         protected override string Field(SpParameterInfo t, string field)
@@ -280,7 +280,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>How tables are listed: expand catalogs and schemas (J), include hidden ones (g), sort (R).</summary>
-    internal sealed class oq
+    internal sealed class TableListOptions
     {
         public bool J;
         public bool g;
@@ -288,7 +288,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>How columns are described: resolved types (U), hidden ones (B), pseudo columns (C), the API call column (m).</summary>
-    internal sealed class oT
+    internal sealed class ColumnListOptions
     {
         public bool U;
         public bool B;
@@ -543,9 +543,9 @@ namespace Twitter.Connector
         public SchemaInfo[] B(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
 
         /// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
-        public yy O(string catalog, string schema, string table, string[] types, oq options)
+        public TableList O(string catalog, string schema, string table, string[] types, TableListOptions options)
         {
-            yy tables = new yy(new TableInfo[0]);
+            TableList tables = new TableList(new TableInfo[0]);
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
             if (!options.g) tables.RemoveHidden();
@@ -553,21 +553,21 @@ namespace Twitter.Connector
             return tables;
         }
 
-        public yy w(string catalog, string schema, string table, string[] types, oq options) { return O(catalog, schema, table, types, options); }
-        public yy T(string catalog, string schema, string view) { return new yy(GetViews(catalog, schema, view)); }
+        public TableList w(string catalog, string schema, string table, string[] types, TableListOptions options) { return O(catalog, schema, table, types, options); }
+        public TableList T(string catalog, string schema, string view) { return new TableList(GetViews(catalog, schema, view)); }
 
-        public yy M(string catalog, string schema, string table, bool hidden)
+        public TableList M(string catalog, string schema, string table, bool hidden)
         {
-            yy tables = new yy(GetTables(catalog, schema, table));
+            TableList tables = new TableList(GetTables(catalog, schema, table));
             tables.Add(GetViews(catalog, schema, table));
             return tables;
         }
 
-        public Pq w(string catalog, string schema, string table) { return new Pq(Rc().GetIndexes(catalog, schema, table)); }
+        public IndexList w(string catalog, string schema, string table) { return new IndexList(Rc().GetIndexes(catalog, schema, table)); }
         public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
 
         /// <summary>A table's columns, without hidden ones unless asked (options.B).</summary>
-        public ColumnInfo[] V(string catalog, string schema, string table, oT options)
+        public ColumnInfo[] V(string catalog, string schema, string table, ColumnListOptions options)
         {
             List<ColumnInfo> columns = new List<ColumnInfo>(AllColumns(catalog, schema, table));
             if (!options.B) columns.RemoveAll(c => c.GetIsHidden());
@@ -588,8 +588,8 @@ namespace Twitter.Connector
         /// <summary>The foreign keys of a table (type 1: imported, 2: exported): the scripts declare none.</summary>
         public ForeignKeyInfo[] C(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
 
-        public yq o(string catalog, string schema, string procedure, bool hidden) { return new yq(GetProcedures(catalog, schema, procedure)); }
-        public yT r(string catalog, string schema, string procedure) { return new yT(GetProcedureParameters(catalog, schema, procedure)); }
+        public ProcedureList o(string catalog, string schema, string procedure, bool hidden) { return new ProcedureList(GetProcedures(catalog, schema, procedure)); }
+        public ProcedureParameterList r(string catalog, string schema, string procedure) { return new ProcedureParameterList(GetProcedureParameters(catalog, schema, procedure)); }
 
         /// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
         public wP RR() { return lastWrite; }
