@@ -105,7 +105,7 @@ namespace Twitter.Connector
                 IResultSink<ExecutionContext2> written = new IResultSink<ExecutionContext2>();
                 foreach (ExecutionContext2 row in rows)
                     written.Add(row);
-                connection.SetLastWrite(new wP(query.GetStatement().GetTable(), written, sqlQuery.GetBatchId(), query));
+                connection.SetLastWrite(new LastWrite(query.GetStatement().GetTable(), written, sqlQuery.GetBatchId(), query));
             }
             return new RowResultSet(columns, rows);
         }

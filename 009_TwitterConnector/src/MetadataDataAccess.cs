@@ -504,7 +504,7 @@ namespace Twitter.Connector {
         /// It gives an empty set when there is no write history.
         /// </summary>
         private IResultSink<ExecutionContext2> GetIdentityRows() {
-            wP history = this.connection.RR();
+            LastWrite history = this.connection.RR();
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (history != null) {
@@ -553,7 +553,7 @@ namespace Twitter.Connector {
                     // When the history holds no rows, the outcome is read from the LastResultInfo
                     // result. If that cannot be opened or its metadata read, an empty set is
                     // returned instead of an error.
-                    aI stmt = this.connection.N();
+                    MetadataQueryRunner stmt = this.connection.N();
                     IResultSet reader;
                     ColumnSource meta;
                     try {
@@ -716,7 +716,7 @@ namespace Twitter.Connector {
                     }
                 }
 
-                RecordAdapter row = new RecordAdapter(new Item("", new xVC(false, tablesViewsColumnIndex, col, null)), true);
+                RecordAdapter row = new RecordAdapter(new Item("", new PositionalRow(false, tablesViewsColumnIndex, col, null)), true);
                 ret.Add(row);
             }
             return ret;
@@ -1084,12 +1084,12 @@ namespace Twitter.Connector {
         }
 
         /// <summary>
-        /// Builds one row for each task returned by mV.B for the given connection id and task id.
+        /// Builds one row for each task returned by QueryStatsRegistry.B for the given connection id and task id.
         /// </summary>
         private IResultSink<ExecutionContext2> GetQueryStatsRows(string connectionId, string id) {
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
 
-            mm[] tasks = mV.B(connectionId, id);
+            QueryStatsEntry[] tasks = QueryStatsRegistry.B(connectionId, id);
 
             foreach (var task in tasks) {
                 rows.Add(BuildQueryStatsRow(task));
@@ -1102,7 +1102,7 @@ namespace Twitter.Connector {
         /// StartTime is written as "yyyy-MM-dd HH:mm:ss", for example "2020-01-31 13:05:09". It is
         /// null when no start time is set.
         /// </summary>
-        private static ExecutionContext2 BuildQueryStatsRow(mm task) {
+        private static ExecutionContext2 BuildQueryStatsRow(QueryStatsEntry task) {
             ExecutionContext2 col = MetadataRows.o();
             col.eP("Id", task.t);
             col.eP("ConnectionId", task.b);
@@ -1126,7 +1126,7 @@ namespace Twitter.Connector {
                 parsed = parser.GetReplicate();
             }
 
-            mS task = mS.U(this.connection, this.connection.rh());
+            ReplicationStatus task = ReplicationStatus.U(this.connection, this.connection.rh());
             task.r(parsed);
 
             while (task.B()) {

@@ -300,12 +300,12 @@ namespace Twitter.Connector
     /// A row of positional values (the values of ItemList) under the column names of a map
     /// (name to position).
     /// </summary>
-    internal sealed class xVC
+    internal sealed class PositionalRow
     {
         public readonly ItemBag Map;
         public readonly ItemList Values;
 
-        public xVC(bool ignoreCase, ItemBag map, ItemList values, object extra)
+        public PositionalRow(bool ignoreCase, ItemBag map, ItemList values, object extra)
         {
             Map = map;
             Values = values;
@@ -316,14 +316,14 @@ namespace Twitter.Connector
     /// The last INSERT, UPDATE or DELETE of a connection: its table (N), the rows the service
     /// gave back (p), its batch id (a) and its statement (J); sys_identity reads it.
     /// </summary>
-    internal sealed class wP
+    internal sealed class LastWrite
     {
         private readonly SqlTable table;
         private readonly IResultSink<ExecutionContext2> rows;
         private readonly string batch;
         private readonly SqlParser statement;
 
-        public wP(SqlTable table, IResultSink<ExecutionContext2> rows, string batch, SqlParser statement)
+        public LastWrite(SqlTable table, IResultSink<ExecutionContext2> rows, string batch, SqlParser statement)
         {
             this.table = table;
             this.rows = rows;
@@ -338,10 +338,10 @@ namespace Twitter.Connector
     }
 
     /// <summary>Runs a query for the metadata: r gives the result of reading a whole table.</summary>
-    internal sealed class aI
+    internal sealed class MetadataQueryRunner
     {
         private readonly ConnectionInfo connection;
-        public aI(ConnectionInfo connection) { this.connection = connection; }
+        public MetadataQueryRunner(ConnectionInfo connection) { this.connection = connection; }
 
         public IResultSet r(string table)
         {
@@ -353,7 +353,7 @@ namespace Twitter.Connector
     /// One query a connection ran or runs (sys_querystats): its id (t), connection id (b), SQL
     /// (P), whether it still runs (e), its start (W) and the rows it affected (U).
     /// </summary>
-    internal sealed class mm
+    internal sealed class QueryStatsEntry
     {
         public string t;
         public string b;
@@ -367,14 +367,14 @@ namespace Twitter.Connector
     /// Keeps the queries the connections run: Start registers one, End marks it done with its
     /// row count, B lists them for a connection id and a query id (null for any).
     /// </summary>
-    internal static class mV
+    internal static class QueryStatsRegistry
     {
-        private static readonly List<mm> queries = new List<mm>();
+        private static readonly List<QueryStatsEntry> queries = new List<QueryStatsEntry>();
         private static int lastId;
 
-        public static mm Start(string connectionId, string sql)
+        public static QueryStatsEntry Start(string connectionId, string sql)
         {
-            mm q = new mm();
+            QueryStatsEntry q = new QueryStatsEntry();
             lock (queries)
             {
                 q.t = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
@@ -387,7 +387,7 @@ namespace Twitter.Connector
             return q;
         }
 
-        public static void End(mm query, long affectedRows)
+        public static void End(QueryStatsEntry query, long affectedRows)
         {
             lock (queries)
             {
@@ -396,7 +396,7 @@ namespace Twitter.Connector
             }
         }
 
-        public static mm[] B(string connectionId, string queryId)
+        public static QueryStatsEntry[] B(string connectionId, string queryId)
         {
             lock (queries)
             {
@@ -411,10 +411,10 @@ namespace Twitter.Connector
     /// The provider keeps no replication cache (its cache writers are not in the build), so
     /// there are no jobs to report.
     /// </summary>
-    internal sealed class mS
+    internal sealed class ReplicationStatus
     {
-        private mS() { }
-        public static mS U(ConnectionInfo connection, object cache) { return new mS(); }
+        private ReplicationStatus() { }
+        public static ReplicationStatus U(ConnectionInfo connection, object cache) { return new ReplicationStatus(); }
         public void r(SqlReplicateStatement replicate) { }
         public bool B() { return false; }
         public string q() { return null; }
@@ -513,7 +513,7 @@ namespace Twitter.Connector
     /// <summary>The metadata's questions to the connection: options, catalogs, tables, columns, procedures, indexes and keys.</summary>
     internal partial class ConnectionInfo
     {
-        private wP lastWrite;
+        private LastWrite lastWrite;
 
         public IDataTypeExtension oI() { return null; }
         public DbOption oh() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
@@ -592,10 +592,10 @@ namespace Twitter.Connector
         public ProcedureParameterList r(string catalog, string schema, string procedure) { return new ProcedureParameterList(GetProcedureParameters(catalog, schema, procedure)); }
 
         /// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
-        public wP RR() { return lastWrite; }
-        internal void SetLastWrite(wP write) { lastWrite = write; }
+        public LastWrite RR() { return lastWrite; }
+        internal void SetLastWrite(LastWrite write) { lastWrite = write; }
 
-        public aI N() { return new aI(this); }
+        public MetadataQueryRunner N() { return new MetadataQueryRunner(this); }
 
         /// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
         public object rh() { return null; }

@@ -31,7 +31,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>A record of positional values under the names of a column map (name to position).</summary>
-        public Item(string prefix, xVC row)
+        public Item(string prefix, PositionalRow row)
         {
             foreach (string name in row.Map.Keys)
             {

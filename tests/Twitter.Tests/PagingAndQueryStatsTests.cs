@@ -91,8 +91,8 @@ namespace Twitter.Tests
         {
             // Registered as TwitterCommand registers each statement (the command itself stays
             // behind the licence check).
-            mV.Start("stats-a", "SELECT * FROM Tweets");
-            mV.Start("stats-b", "SELECT * FROM Users");
+            QueryStatsRegistry.Start("stats-a", "SELECT * FROM Tweets");
+            QueryStatsRegistry.Start("stats-b", "SELECT * FROM Users");
             using (TwitterConnection connection = new TwitterConnection("OAuth Access Token=at"))
             {
                 IResultSet result = connection.GetDataAccess().ExecuteQuery(

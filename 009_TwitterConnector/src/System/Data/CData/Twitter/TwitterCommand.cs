@@ -170,7 +170,7 @@ namespace System.Data.CData.Twitter
             string text = commandType == CommandType.StoredProcedure ? "EXEC " + commandText : commandText;
             SqlParser query = SqlParser.Parse(text);
             // Each statement is kept in the query registry that sys_querystats lists.
-            mm stat = mV.Start(connection.DataConnection.GetConnectionProperty("_userconnection"), text);
+            QueryStatsEntry stat = QueryStatsRegistry.Start(connection.DataConnection.GetConnectionProperty("_userconnection"), text);
             IResultSet result = null;
             try
             {
@@ -179,7 +179,7 @@ namespace System.Data.CData.Twitter
             }
             finally
             {
-                mV.End(stat, result == null ? 0 : result.GetRowsAffected());
+                QueryStatsRegistry.End(stat, result == null ? 0 : result.GetRowsAffected());
             }
         }
 
