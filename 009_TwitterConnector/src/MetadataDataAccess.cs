@@ -189,16 +189,16 @@ namespace Twitter.Connector {
                     formatters.V(stmt.GetTableName().ToLower(), new ColumnSource(cols));
                 }
 
-                Tm binder = new Tm(this.connection);
+                MetadataColumnResolver binder = new MetadataColumnResolver(this.connection);
                 binder.f(parser, formatters);
 
-                Fu visitor = new Fu(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
+                MetadataColumnValidator visitor = new MetadataColumnValidator(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
                 stmt.Accept(visitor);
             }
             // When ExecutionModes.G accepts the mask, an empty result shaped by the statement is returned
             // before any criteria values are read or rows are built.
             if (ExecutionModes.G(resultMask)) {
-                return new VS(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
+                return new MetadataResultSet(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
             }
 
             string colname = null;
@@ -388,7 +388,7 @@ namespace Twitter.Connector {
 
             // A null row set is replaced by an empty sink, so callers always receive a result
             // object.
-            return new VS(
+            return new MetadataResultSet(
                 (rows != null) ? rows : new IResultSink<ExecutionContext2>(),
                 stmt, this.connection, null);
         }

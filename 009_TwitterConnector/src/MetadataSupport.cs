@@ -433,10 +433,10 @@ namespace Twitter.Connector
     /// Resolves the column references of a metadata query: f takes the columns of the query's
     /// table (by lower-case table name), Find gives a column of it.
     /// </summary>
-    internal sealed class Tm
+    internal sealed class MetadataColumnResolver
     {
         private IndexTable<string, ColumnSource> tables = new IndexTable<string, ColumnSource>();
-        public Tm(ConnectionInfo connection) { }
+        public MetadataColumnResolver(ConnectionInfo connection) { }
         public void f(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
 
         public ColumnInfo Find(string table, string column)
@@ -456,12 +456,12 @@ namespace Twitter.Connector
     /// Walks a metadata query and checks that each column it names is a column of the table; an
     /// unknown column fails the query.
     /// </summary>
-    internal sealed class Fu : ISqlQueryVisitor
+    internal sealed class MetadataColumnValidator : ISqlQueryVisitor
     {
-        private readonly Tm resolver;
+        private readonly MetadataColumnResolver resolver;
         private readonly string table;
 
-        public Fu(ConnectionInfo connection, Tm resolver, string catalog, string schema, string table, IndexTable<string, ColumnSource> tableColumns)
+        public MetadataColumnValidator(ConnectionInfo connection, MetadataColumnResolver resolver, string catalog, string schema, string table, IndexTable<string, ColumnSource> tableColumns)
         {
             this.resolver = resolver;
             this.table = table;
@@ -482,9 +482,9 @@ namespace Twitter.Connector
     /// The rows of a metadata table read as a result: the statement's columns (all for *) of the
     /// table's layout, each read from a row by its name.
     /// </summary>
-    internal sealed class VS : RowResultSet
+    internal sealed class MetadataResultSet : RowResultSet
     {
-        public VS(IResultSink<ExecutionContext2> rows, SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
+        public MetadataResultSet(IResultSink<ExecutionContext2> rows, SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
             : base(Chosen(select, connection, columns), rows.ToList())
         {
         }
