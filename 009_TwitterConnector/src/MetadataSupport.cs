@@ -23,10 +23,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly, 2).</summary>
+    /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly).</summary>
     internal static class ExecutionModes
     {
-        public static bool G(int behavior) { return (behavior & 2) != 0; }
+        public static bool G(int behavior) { return (behavior & (int)System.Data.CommandBehavior.SchemaOnly) != 0; }
     }
 
     /// <summary>Makes an empty row of a metadata table (o).</summary>
