@@ -456,9 +456,9 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetTableRows(string catalog, string scname, string tbname, string[] tableTypes, IResultSink<CustomColumnMapping> customizedCols) {
             var filter = new TableListOptions();
-            filter.J = this.connection.bO(DbOptions.ExpandCatalogSchemas, true);
-            filter.g = false;
-            filter.R = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
+            filter.ExpandCatalogSchemas = this.connection.bO(DbOptions.ExpandCatalogSchemas, true);
+            filter.IncludeHidden = false;
+            filter.SortTables = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
 
             TableList tables = null;
             try {
@@ -474,16 +474,16 @@ namespace Twitter.Connector {
             // A pattern is applied as a post-filter only when it is non-null and Us returns true
             // for it. The same test is used by every row builder below.
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                tables.J(5, this.schemaNamePattern, "SchemaName");
+                tables.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                tables.J(5, this.tableNamePattern, "TableName");
+                tables.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < tables.i(); i++) {
+            for (int i = 0; i < tables.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.o();
-                var info = tables.a(i);
+                var info = tables.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
                 col.eP("TableName", info.GetTableName());
@@ -605,16 +605,16 @@ namespace Twitter.Connector {
             indexes = this.connection.w(catalog, scname, tbname);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                indexes.J(5, this.schemaNamePattern, "SchemaName");
+                indexes.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                indexes.J(5, this.tableNamePattern, "TableName");
+                indexes.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < indexes.i(); i++) {
+            for (int i = 0; i < indexes.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.o();
-                EvdeFen.Sql.IndexInfo index = indexes.l(i);
+                EvdeFen.Sql.IndexInfo index = indexes.Get(i);
                 col.eP("CatalogName", index.GetCatalogName());
                 col.eP("SchemaName", index.GetSchemaName());
                 col.eP("TableName", index.GetTableName());
@@ -640,16 +640,16 @@ namespace Twitter.Connector {
             views = this.connection.T(catalog, scname, tbname); 
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                views.J(5, this.schemaNamePattern, "SchemaName");
+                views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                views.J(5, this.tableNamePattern, "TableName");
+                views.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < views.i(); i++) {
+            for (int i = 0; i < views.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.o();
-                TableInfo info = views.a(i);
+                TableInfo info = views.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
                 col.eP("TableName", info.GetTableName());
@@ -676,21 +676,21 @@ namespace Twitter.Connector {
             views = this.connection.M(catalog, scname, tbname, false);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                views.J(5, this.schemaNamePattern, "SchemaName");
+                views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                views.J(5, this.tableNamePattern, "TableName");
+                views.Filter(5, this.tableNamePattern, "TableName");
             }
 
             // Sorting is controlled by the connection's SortTables option, which defaults to true.
             if (this.connection.bO(DbOptions.SortTables, true)) {
-                views.U();
+                views.Sort();
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < views.i(); i++) {
+            for (int i = 0; i < views.Count(); i++) {
                 var col = new ItemList(tablesViewsColumnIndex.M());
-                var info = views.a(i);
+                var info = views.Get(i);
                 col.Add(info.GetCatalogName());
                 col.Add(info.GetSchemaName());
                 col.Add(info.GetTableName());
@@ -772,13 +772,13 @@ namespace Twitter.Connector {
                 }
             } else {
                 ColumnListOptions description = new ColumnListOptions();
-                description.U = true;
-                description.B = false;
-                description.C = true;
+                description.ResolvedTypes = true;
+                description.IncludeHidden = false;
+                description.PseudoColumns = true;
                 // ShowAPICallColumn adds an extra column to the description. It is off unless the
                 // connection enables it.
                 if (this.connection.bx("ShowAPICallColumn", false)) {
-                    description.m = true;
+                    description.ApiCallColumn = true;
                 }
                 try {
                     ColumnInfo[] columnInfos = this.connection.V(catalog, scname, tbname, description);
@@ -1018,18 +1018,18 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> rows = null;
             ProcedureList procs = this.connection.o(catalog, scname, spname, false);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                procs.J(5, this.schemaNamePattern, "SchemaName");
+                procs.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
-                procs.J(5, this.procedureNamePattern, "ProcedureName");
+                procs.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
             if (!StringHelper.Ry(ptype)) {
-                procs.J(5, ptype, "ProcedureType");
+                procs.Filter(5, ptype, "ProcedureType");
             }
             rows = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < procs.i(); i++) {
+            for (int i = 0; i < procs.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.o();
-                EvdeFen.Sql.SpInfo row = procs.a(i);
+                EvdeFen.Sql.SpInfo row = procs.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
                 col.eP("ProcedureName", row.GetProcedureName());
@@ -1047,21 +1047,21 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetProcedureParameterRows(string catalog, string scname, string spname, string pname) {
             ProcedureParameterList aprams = this.connection.r(catalog, scname, spname);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                aprams.J(5, this.schemaNamePattern, "SchemaName");
+                aprams.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
-                aprams.J(5, this.procedureNamePattern, "ProcedureName");
+                aprams.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
             if (StringHelper.Us(this.columnNamePattern, null) && this.columnNamePattern != null) {
-                aprams.J(5, this.columnNamePattern, "ColumnName");
+                aprams.Filter(5, this.columnNamePattern, "ColumnName");
             }
             if (!StringHelper.Ry(pname)) {
-                aprams.J(5, pname, "ColumnName");
+                aprams.Filter(5, pname, "ColumnName");
             }
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < aprams.i(); i++) {
+            for (int i = 0; i < aprams.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.o();
-                EvdeFen.Sql.SpParameterInfo row = aprams.Y(i);
+                EvdeFen.Sql.SpParameterInfo row = aprams.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
                 col.eP("ProcedureName", row.GetProcedureName());

@@ -169,9 +169,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// A list of metadata items whose fields can be filtered: J keeps the items whose field
-    /// matches (match type 5: LIKE pattern; any other: equal without regard to case), i is the
-    /// count, U sorts by catalog, schema and name.
+    /// A list of metadata items whose fields can be filtered: Filter keeps the items whose field
+    /// matches (match type 5: LIKE pattern; any other: equal without regard to case), Count is the
+    /// count, Sort sorts by catalog, schema and name.
     /// </summary>
     internal abstract class MetadataList<T>
     {
@@ -184,14 +184,14 @@ namespace Twitter.Connector
 
         protected abstract string Field(T item, string field);
 
-        public void J(int matchType, string pattern, string field)
+        public void Filter(int matchType, string pattern, string field)
         {
             items.RemoveAll(item => matchType == 5 ? !LikePattern.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
         }
 
-        public int i() { return items.Count; }
+        public int Count() { return items.Count; }
 
-        public void U()
+        public void Sort()
         {
             List<T> sorted = new List<T>(items);
             sorted.Sort((a, b) =>
@@ -205,11 +205,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Tables and views (a gives one).</summary>
+    /// <summary>Tables and views (Get gives one).</summary>
     internal sealed class TableList : MetadataList<TableInfo>
     {
         public TableList(TableInfo[] tables) : base(tables) { }
-        public TableInfo a(int index) { return items[index]; }
+        public TableInfo Get(int index) { return items[index]; }
         internal void Add(TableInfo[] tables) { items.AddRange(tables ?? new TableInfo[0]); }
         internal void RemoveHidden() { items.RemoveAll(t => t.GetIsHidden()); }
 
@@ -225,11 +225,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Indexes (l gives one).</summary>
+    /// <summary>Indexes (Get gives one).</summary>
     internal sealed class IndexList : MetadataList<IndexInfo>
     {
         public IndexList(IndexInfo[] indexes) : base(indexes) { }
-        public IndexInfo l(int index) { return items[index]; }
+        public IndexInfo Get(int index) { return items[index]; }
 
         protected override string Field(IndexInfo t, string field)
         {
@@ -243,11 +243,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Procedures (a gives one).</summary>
+    /// <summary>Procedures (Get gives one).</summary>
     internal sealed class ProcedureList : MetadataList<SpInfo>
     {
         public ProcedureList(SpInfo[] procedures) : base(procedures) { }
-        public SpInfo a(int index) { return items[index]; }
+        public SpInfo Get(int index) { return items[index]; }
 
         protected override string Field(SpInfo t, string field)
         {
@@ -261,11 +261,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Procedure parameters (Y gives one; ColumnName is the parameter's name).</summary>
+    /// <summary>Procedure parameters (Get gives one; ColumnName is the parameter's name).</summary>
     internal sealed class ProcedureParameterList : MetadataList<SpParameterInfo>
     {
         public ProcedureParameterList(SpParameterInfo[] parameters) : base(parameters) { }
-        public SpParameterInfo Y(int index) { return items[index]; }
+        public SpParameterInfo Get(int index) { return items[index]; }
 
         protected override string Field(SpParameterInfo t, string field)
         {
@@ -279,21 +279,21 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>How tables are listed: expand catalogs and schemas (J), include hidden ones (g), sort (R).</summary>
+    /// <summary>How tables are listed: expand catalogs and schemas, include hidden ones, sort.</summary>
     internal sealed class TableListOptions
     {
-        public bool J;
-        public bool g;
-        public bool R;
+        public bool ExpandCatalogSchemas;
+        public bool IncludeHidden;
+        public bool SortTables;
     }
 
-    /// <summary>How columns are described: resolved types (U), hidden ones (B), pseudo columns (C), the API call column (m).</summary>
+    /// <summary>How columns are described: resolved types, hidden ones, pseudo columns, the API call column.</summary>
     internal sealed class ColumnListOptions
     {
-        public bool U;
-        public bool B;
-        public bool C;
-        public bool m;
+        public bool ResolvedTypes;
+        public bool IncludeHidden;
+        public bool PseudoColumns;
+        public bool ApiCallColumn;
     }
 
     /// <summary>
@@ -548,8 +548,8 @@ namespace Twitter.Connector
             TableList tables = new TableList(new TableInfo[0]);
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
-            if (!options.g) tables.RemoveHidden();
-            if (options.R) tables.U();
+            if (!options.IncludeHidden) tables.RemoveHidden();
+            if (options.SortTables) tables.Sort();
             return tables;
         }
 
@@ -566,11 +566,11 @@ namespace Twitter.Connector
         public IndexList w(string catalog, string schema, string table) { return new IndexList(Rc().GetIndexes(catalog, schema, table)); }
         public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
 
-        /// <summary>A table's columns, without hidden ones unless asked (options.B).</summary>
+        /// <summary>A table's columns, without hidden ones unless asked (options.IncludeHidden).</summary>
         public ColumnInfo[] V(string catalog, string schema, string table, ColumnListOptions options)
         {
             List<ColumnInfo> columns = new List<ColumnInfo>(AllColumns(catalog, schema, table));
-            if (!options.B) columns.RemoveAll(c => c.GetIsHidden());
+            if (!options.IncludeHidden) columns.RemoveAll(c => c.GetIsHidden());
             return columns.ToArray();
         }
 
