@@ -510,10 +510,10 @@ namespace Twitter.Connector {
             if (history != null) {
                 // Only the first key column of the written table is used as the Id source. When
                 // none is found, the row's own "Id" value is used.
-                string key = GetPrimaryKeyColumnName(history.N(), this.connection);
-                IResultSink<ExecutionContext2> rows = history.p();
-                string batch = history.a();
-                SqlParser parser = history.J();
+                string key = GetPrimaryKeyColumnName(history.Table(), this.connection);
+                IResultSink<ExecutionContext2> rows = history.Rows();
+                string batch = history.BatchId();
+                SqlParser parser = history.Statement();
 
                 // Statement types other than insert, update, delete and upsert, or a missing
                 // parser, are reported as UNKNOWN.
@@ -1089,7 +1089,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetQueryStatsRows(string connectionId, string id) {
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
 
-            QueryStatsEntry[] tasks = QueryStatsRegistry.B(connectionId, id);
+            QueryStatsEntry[] tasks = QueryStatsRegistry.Find(connectionId, id);
 
             foreach (var task in tasks) {
                 rows.Add(BuildQueryStatsRow(task));
@@ -1104,12 +1104,12 @@ namespace Twitter.Connector {
         /// </summary>
         private static ExecutionContext2 BuildQueryStatsRow(QueryStatsEntry task) {
             ExecutionContext2 col = MetadataRows.o();
-            col.eP("Id", task.t);
-            col.eP("ConnectionId", task.b);
-            col.eP("Sql", task.P);
-            col.eP("IsRunning", task.e ? "true" : "false");
-            col.eP("StartTime", (task.W == null) ? null : task.W.Ax("yyyy-MM-dd HH:mm:ss"));
-            col.eP("AffectedRows", "" + task.U);
+            col.eP("Id", task.Id);
+            col.eP("ConnectionId", task.ConnectionId);
+            col.eP("Sql", task.Sql);
+            col.eP("IsRunning", task.Running ? "true" : "false");
+            col.eP("StartTime", (task.StartTime == null) ? null : task.StartTime.Ax("yyyy-MM-dd HH:mm:ss"));
+            col.eP("AffectedRows", "" + task.RowsAffected);
             return col;
         }
 

@@ -313,8 +313,8 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The last INSERT, UPDATE or DELETE of a connection: its table (N), the rows the service
-    /// gave back (p), its batch id (a) and its statement (J); sys_identity reads it.
+    /// The last INSERT, UPDATE or DELETE of a connection: its table, the rows the service
+    /// gave back, its batch id and its statement; sys_identity reads it.
     /// </summary>
     internal sealed class LastWrite
     {
@@ -331,10 +331,10 @@ namespace Twitter.Connector
             this.statement = statement;
         }
 
-        public SqlTable N() { return table; }
-        public IResultSink<ExecutionContext2> p() { return rows; }
-        public string a() { return batch; }
-        public SqlParser J() { return statement; }
+        public SqlTable Table() { return table; }
+        public IResultSink<ExecutionContext2> Rows() { return rows; }
+        public string BatchId() { return batch; }
+        public SqlParser Statement() { return statement; }
     }
 
     /// <summary>Runs a query for the metadata: r gives the result of reading a whole table.</summary>
@@ -350,22 +350,22 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// One query a connection ran or runs (sys_querystats): its id (t), connection id (b), SQL
-    /// (P), whether it still runs (e), its start (W) and the rows it affected (U).
+    /// One query a connection ran or runs (sys_querystats): its id, connection id, SQL,
+    /// whether it still runs, its start and the rows it affected.
     /// </summary>
     internal sealed class QueryStatsEntry
     {
-        public string t;
-        public string b;
-        public string P;
-        public bool e;
-        public DateTimeValue W;
-        public long U;
+        public string Id;
+        public string ConnectionId;
+        public string Sql;
+        public bool Running;
+        public DateTimeValue StartTime;
+        public long RowsAffected;
     }
 
     /// <summary>
     /// Keeps the queries the connections run: Start registers one, End marks it done with its
-    /// row count, B lists them for a connection id and a query id (null for any).
+    /// row count, Find lists them for a connection id and a query id (null for any).
     /// </summary>
     internal static class QueryStatsRegistry
     {
@@ -377,11 +377,11 @@ namespace Twitter.Connector
             QueryStatsEntry q = new QueryStatsEntry();
             lock (queries)
             {
-                q.t = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
-                q.b = connectionId;
-                q.P = sql;
-                q.e = true;
-                q.W = new DateTimeValue();
+                q.Id = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
+                q.ConnectionId = connectionId;
+                q.Sql = sql;
+                q.Running = true;
+                q.StartTime = new DateTimeValue();
                 queries.Add(q);
             }
             return q;
@@ -391,16 +391,16 @@ namespace Twitter.Connector
         {
             lock (queries)
             {
-                query.e = false;
-                query.U = affectedRows;
+                query.Running = false;
+                query.RowsAffected = affectedRows;
             }
         }
 
-        public static QueryStatsEntry[] B(string connectionId, string queryId)
+        public static QueryStatsEntry[] Find(string connectionId, string queryId)
         {
             lock (queries)
             {
-                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.b == connectionId) && (StringHelper.Ry(queryId) || q.t == queryId)).ToArray();
+                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.ConnectionId == connectionId) && (StringHelper.Ry(queryId) || q.Id == queryId)).ToArray();
             }
         }
     }
