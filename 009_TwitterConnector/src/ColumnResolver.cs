@@ -59,7 +59,7 @@ namespace Twitter.Connector
             foreach (ColumnInfo c in columns)
             {
                 string value = field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : field == "CatalogName" ? c.GetCatalogName() : c.GetColumnName();
-                if (matchType == 5 ? LikePattern.Y(value, pattern) : StringHelper.PB(value, pattern))
+                if (matchType == 5 ? LikePattern.Matches(value, pattern) : StringHelper.PB(value, pattern))
                     kept.Add(c);
             }
             columns = kept.ToArray();

@@ -173,7 +173,7 @@ namespace Twitter.Connector {
             // Any statement other than SELECT is rejected with status 400 before anything is
             // bound.
             if (parser.GetSelect() == null) {
-                throw MetadataErrors.B(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             SqlQueryStatement stmt = parser.GetSelect();
@@ -190,14 +190,14 @@ namespace Twitter.Connector {
                 }
 
                 MetadataColumnResolver binder = new MetadataColumnResolver(this.connection);
-                binder.f(parser, formatters);
+                binder.Bind(parser, formatters);
 
                 MetadataColumnValidator visitor = new MetadataColumnValidator(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
                 stmt.Accept(visitor);
             }
-            // When ExecutionModes.G accepts the mask, an empty result shaped by the statement is returned
+            // When ExecutionModes.IsSchemaOnly accepts the mask, an empty result shaped by the statement is returned
             // before any criteria values are read or rows are built.
-            if (ExecutionModes.G(resultMask)) {
+            if (ExecutionModes.IsSchemaOnly(resultMask)) {
                 return new MetadataResultSet(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
             }
 
@@ -410,7 +410,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (catalogs != null) {
                 foreach (CatalogInfo info in catalogs) {
-                    ExecutionContext2 col = MetadataRows.o();
+                    ExecutionContext2 col = MetadataRows.NewRow();
                     col.eP("CatalogName", info.GetCatalogName());
                     if (customizedCols != null) {
                         foreach (CustomColumnMapping map in customizedCols) {
@@ -434,7 +434,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (schemas != null) {
                 foreach (SchemaInfo info in schemas) {
-                    ExecutionContext2 col = MetadataRows.o();
+                    ExecutionContext2 col = MetadataRows.NewRow();
                     col.eP("CatalogName", info.GetCatalogName());
                     col.eP("SchemaName", info.GetSchemaName());
                     ret.Add(col);
@@ -482,7 +482,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < tables.Count(); i++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 var info = tables.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
@@ -532,7 +532,7 @@ namespace Twitter.Connector {
 
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
-                        ExecutionContext2 col = MetadataRows.o();
+                        ExecutionContext2 col = MetadataRows.NewRow();
                         col.eP("Id", row.LL(StringHelper.Ry(key) ? "Id" : key));
                         col.eP("Batch", batch);
                         col.eP("Operation", operation);
@@ -557,7 +557,7 @@ namespace Twitter.Connector {
                     IResultSet reader;
                     ColumnSource meta;
                     try {
-                        reader = stmt.r("LastResultInfo");
+                        reader = stmt.ReadTable("LastResultInfo");
                         meta = new ColumnSource(reader.GetMetadata());
                     } catch (Exception e) {
                         return ret;
@@ -569,7 +569,7 @@ namespace Twitter.Connector {
                         // -1 marks a missing key column, and in that case no Id is written.
                         int id = StringHelper.Ry(key) ? -1 : meta.q(key, null);
                         while (reader.Next()) {
-                            ExecutionContext2 col = MetadataRows.o();
+                            ExecutionContext2 col = MetadataRows.NewRow();
                             if (id > -1) {
                                 col.eP("Id", (string)reader.GetValue(id, 16));
                             }
@@ -613,7 +613,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < indexes.Count(); i++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.IndexInfo index = indexes.Get(i);
                 col.eP("CatalogName", index.GetCatalogName());
                 col.eP("SchemaName", index.GetSchemaName());
@@ -648,7 +648,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < views.Count(); i++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 TableInfo info = views.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
@@ -804,7 +804,7 @@ namespace Twitter.Connector {
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             for (int index = 0; index < cols.i(); index++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 ColumnInfo col2 = cols.N(index);
 
                 // filter check, columns
@@ -841,7 +841,7 @@ namespace Twitter.Connector {
                 // The data type extension's name wins. The generic type name is only used when the
                 // extension is absent or returns nothing.
                 if (StringHelper.Ry(datatypename)) {
-                    datatypename = DataTypeNames.V(datatype);
+                    datatypename = DataTypeNames.Of(datatype);
                 }
                 col.eP("DataTypeName", datatypename);
                 // Length, NumericScale and NumericPrecision are omitted when the source reports
@@ -933,7 +933,7 @@ namespace Twitter.Connector {
         private static IResultSink<ExecutionContext2> BuildPrimaryKeyRows(ColumnInfo[] pkcols) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (var col in pkcols) {
-                ExecutionContext2 row = MetadataRows.o();
+                ExecutionContext2 row = MetadataRows.NewRow();
                 row.eP("CatalogName", col.GetCatalogName());
                 row.eP("SchemaName", col.GetSchemaName());
                 row.eP("TableName", col.GetTableName());
@@ -984,7 +984,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> BuildForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] columns, string fktype) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (EvdeFen.Sql.ForeignKeyInfo col in columns) {
-                ExecutionContext2 row = MetadataRows.o();
+                ExecutionContext2 row = MetadataRows.NewRow();
 
                 row.eP("CatalogName", col.GetFkCatalogName());
                 row.eP("SchemaName", col.GetFkSchemaName());
@@ -1028,7 +1028,7 @@ namespace Twitter.Connector {
             }
             rows = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < procs.Count(); i++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.SpInfo row = procs.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
@@ -1060,7 +1060,7 @@ namespace Twitter.Connector {
             }
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < aprams.Count(); i++) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.SpParameterInfo row = aprams.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
@@ -1103,7 +1103,7 @@ namespace Twitter.Connector {
         /// null when no start time is set.
         /// </summary>
         private static ExecutionContext2 BuildQueryStatsRow(QueryStatsEntry task) {
-            ExecutionContext2 col = MetadataRows.o();
+            ExecutionContext2 col = MetadataRows.NewRow();
             col.eP("Id", task.Id);
             col.eP("ConnectionId", task.ConnectionId);
             col.eP("Sql", task.Sql);
@@ -1130,7 +1130,7 @@ namespace Twitter.Connector {
             task.r(parsed);
 
             while (task.B()) {
-                ExecutionContext2 col = MetadataRows.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 col.eP("ReplicateId", task.q());
                 col.eP("Query", task.N());
                 col.eP("Source", task.U());
@@ -1698,7 +1698,7 @@ namespace Twitter.Connector {
                 }
                 bool matches = false;
                 if (StringHelper2.V(op, "LIKE")) {
-                    matches = LikePattern.Y(cell, StringHelper.RS(value));
+                    matches = LikePattern.Matches(cell, StringHelper.RS(value));
                 } else if (op.Equals("=")) {
                     matches = StringHelper2.V(cell, value);
                 }
@@ -1745,7 +1745,7 @@ namespace Twitter.Connector {
 
         private IResultSink<ExecutionContext2> GetInformationRows() {
             var rows = new IResultSink<ExecutionContext2>();
-            ExecutionContext2 row = MetadataRows.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("Product", ProviderInfo.GetConnectionValue("Product"));
             row.eP("Version", ProviderInfo.GetConnectionValue("Version"));
             row.eP("Datasource", ProviderInfo.GetConnectionValue("Datasource"));
@@ -1949,14 +1949,14 @@ namespace Twitter.Connector {
         }
 
         private static ExecutionContext2 CreateSqlInfoRow(string name, string value) {
-            ExecutionContext2 row = MetadataRows.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("NAME", name);
             row.eP("VALUE", value);
             return row;
         }
 
         private static ExecutionContext2 CreateOptionRow(string name, string value) {
-            ExecutionContext2 row = MetadataRows.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("Name", name);
             row.eP("Value", value);
             return row;
@@ -2036,10 +2036,10 @@ namespace Twitter.Connector {
 
             var values = new string[expressions.Length];
             for (int j = 0; j < expressions.Length; j++) {
-                if (ParameterExpressions.B(expressions[j])) {
+                if (ParameterExpressions.IsParameter(expressions[j])) {
                     QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
                     if (queryParameter == null) {
-                        throw MetadataErrors.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
                     }
                     values[j] = queryParameter.GetValueAsString();
                     continue;
@@ -2094,10 +2094,10 @@ namespace Twitter.Connector {
                 return null;
             }
 
-            if (ParameterExpressions.B(expr)) {
+            if (ParameterExpressions.IsParameter(expr)) {
                 QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expr).GetParameterName());
                 if (queryParameter == null) {
-                    throw MetadataErrors.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
                 }
                 return queryParameter.GetValueAsString();
             }

@@ -14,31 +14,31 @@ namespace Twitter.Connector
         public MetadataEvaluationResult(SQLQuery query) : base(query) { }
     }
 
-    /// <summary>The errors of the metadata tables: B makes one with its HTTP-like code.</summary>
+    /// <summary>The errors of the metadata tables: Create makes one with its HTTP-like code.</summary>
     internal static class MetadataErrors
     {
-        public static ConnectorException B(int code, string message)
+        public static ConnectorException Create(int code, string message)
         {
             return new ConnectorException(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
         }
     }
 
-    /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly).</summary>
+    /// <summary>Execution modes of a query: IsSchemaOnly tells schema-only (CommandBehavior.SchemaOnly).</summary>
     internal static class ExecutionModes
     {
-        public static bool G(int behavior) { return (behavior & (int)System.Data.CommandBehavior.SchemaOnly) != 0; }
+        public static bool IsSchemaOnly(int behavior) { return (behavior & (int)System.Data.CommandBehavior.SchemaOnly) != 0; }
     }
 
-    /// <summary>Makes an empty row of a metadata table (o).</summary>
+    /// <summary>Makes an empty row of a metadata table.</summary>
     internal static class MetadataRows
     {
-        public static ExecutionContext2 o() { return new RecordAdapter(); }
+        public static ExecutionContext2 NewRow() { return new RecordAdapter(); }
     }
 
-    /// <summary>The type name of an engine data type, as schema scripts write it (V).</summary>
+    /// <summary>The type name of an engine data type, as schema scripts write it.</summary>
     internal static class DataTypeNames
     {
-        public static string V(int dataType)
+        public static string Of(int dataType)
         {
             switch (dataType)
             {
@@ -57,10 +57,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case (Y).</summary>
+    /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case.</summary>
     internal static class LikePattern
     {
-        public static bool Y(string value, string pattern)
+        public static bool Matches(string value, string pattern)
         {
             if (pattern == null || value == null)
                 return false;
@@ -77,10 +77,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Whether an expression is a parameter (@name) (B).</summary>
+    /// <summary>Whether an expression is a parameter (@name).</summary>
     internal static class ParameterExpressions
     {
-        public static bool B(SqlExpression expression)
+        public static bool IsParameter(SqlExpression expression)
         {
             SqlValueExpression value = expression as SqlValueExpression;
             return value != null && value.IsParameter();
@@ -186,7 +186,7 @@ namespace Twitter.Connector
 
         public void Filter(int matchType, string pattern, string field)
         {
-            items.RemoveAll(item => matchType == 5 ? !LikePattern.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
+            items.RemoveAll(item => matchType == 5 ? !LikePattern.Matches(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
         }
 
         public int Count() { return items.Count; }
@@ -337,13 +337,13 @@ namespace Twitter.Connector
         public SqlParser Statement() { return statement; }
     }
 
-    /// <summary>Runs a query for the metadata: r gives the result of reading a whole table.</summary>
+    /// <summary>Runs a query for the metadata: ReadTable gives the result of reading a whole table.</summary>
     internal sealed class MetadataQueryRunner
     {
         private readonly ConnectionInfo connection;
         public MetadataQueryRunner(ConnectionInfo connection) { this.connection = connection; }
 
-        public IResultSet r(string table)
+        public IResultSet ReadTable(string table)
         {
             return connection.Rc().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
         }
@@ -430,14 +430,14 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Resolves the column references of a metadata query: f takes the columns of the query's
+    /// Resolves the column references of a metadata query: Bind takes the columns of the query's
     /// table (by lower-case table name), Find gives a column of it.
     /// </summary>
     internal sealed class MetadataColumnResolver
     {
         private IndexTable<string, ColumnSource> tables = new IndexTable<string, ColumnSource>();
         public MetadataColumnResolver(ConnectionInfo connection) { }
-        public void f(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
+        public void Bind(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
 
         public ColumnInfo Find(string table, string column)
         {
@@ -474,7 +474,7 @@ namespace Twitter.Connector
         public void Visit(SqlColumn column)
         {
             if (column is SqlGeneralColumn && resolver.Find(table, column.GetColumnName()) == null)
-                throw MetadataErrors.B(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
+                throw MetadataErrors.Create(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
         }
     }
 
