@@ -800,7 +800,7 @@ namespace Twitter.Connector {
             // The PseudoColumns connection property lists, per table, which pseudo columns appear
             // in ordinary listings.
             var pseudoStr = this.connection.GetConnectionProperty("PseudoColumns");
-            var pseudoColumns = ColumnFactory.w(pseudoStr, tbname);
+            var pseudoColumns = ColumnFactory.PseudoColumnPairs(pseudoStr, tbname);
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             for (int index = 0; index < cols.i(); index++) {
@@ -816,7 +816,7 @@ namespace Twitter.Connector {
                         continue;
                     }
                 } else {
-                    if (isPsuedoColumn && !ColumnFactory.T(pseudoColumns, col2.GetColumnName())) {
+                    if (isPsuedoColumn && !ColumnFactory.IsPseudoColumn(pseudoColumns, col2.GetColumnName())) {
                         continue;
                     }
                 }
@@ -1168,11 +1168,11 @@ namespace Twitter.Connector {
                     sysCatalogsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysCatalogsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysCatalogsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                     EnsureCustomCatalogs();
                     if (customCatalogs != null) {
                         foreach (CustomColumnMapping map in customCatalogs) {
-                            sysCatalogsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysCatalogsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1188,8 +1188,8 @@ namespace Twitter.Connector {
                     sysSchemasColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSchemasColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSchemasColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1203,19 +1203,19 @@ namespace Twitter.Connector {
                     sysTablesViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     var count = 0;
 
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     // Merges the custom table and view columns, deduplicated by output name. The
                     // result is appended after the six fixed columns.
                     customTablesViews = GetTablesViewsCustomColumns();
                     if (customTablesViews != null) {
                         foreach (CustomColumnMapping map in customTablesViews) {
-                            sysTablesViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
 
@@ -1239,16 +1239,16 @@ namespace Twitter.Connector {
                     sysTablesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
 
                     EnsureCustomTables();
                     if (customTables != null) {
                         foreach (CustomColumnMapping map in customTables) {
-                            sysTablesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1264,17 +1264,17 @@ namespace Twitter.Connector {
                     sysViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     EnsureCustomViews();
                     if (customViews != null) {
                         foreach (CustomColumnMapping map in customViews) {
-                            sysViewsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1290,16 +1290,16 @@ namespace Twitter.Connector {
                     sysInformationColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1338,34 +1338,34 @@ namespace Twitter.Connector {
         private static void AddColumnMetadata(IResultSink<EvdeFen.Sql.ColumnInfo> cols, string catalog, string schema, string tablename, IResultSink<CustomColumnMapping> customizedCols) {
             int count = 0;
 
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(ColumnFactory.L(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
             var customizedMetadata = new ItemBag();
             // IsPseudoColumn carries extra info marking it as a pseudo column itself. For that
-            // reason it is built with ColumnFactory.t rather than ColumnFactory.L.
+            // reason it is built with ColumnFactory.ColumnWithExtraInfo rather than ColumnFactory.Column.
             customizedMetadata.E("IsPseudoColumn", "true");
-            cols.Add(ColumnFactory.t(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
+            cols.Add(ColumnFactory.ColumnWithExtraInfo(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
 
             if (customizedCols != null) {
                 foreach (CustomColumnMapping map in customizedCols) {
-                    cols.Add(ColumnFactory.L(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    cols.Add(ColumnFactory.Column(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
         }
@@ -1376,10 +1376,10 @@ namespace Twitter.Connector {
                     sysIdentityColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1393,16 +1393,16 @@ namespace Twitter.Connector {
                     sysIndexesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1416,11 +1416,11 @@ namespace Twitter.Connector {
                     sysProceduresColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1434,21 +1434,21 @@ namespace Twitter.Connector {
                     sysProcedureParametersColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1462,18 +1462,18 @@ namespace Twitter.Connector {
                     sysKeyColumnsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1489,18 +1489,18 @@ namespace Twitter.Connector {
 
                     // The foreign key layout declares its columns under the sys_keycolumns table
                     // name, and its columns match that layout.
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1514,16 +1514,16 @@ namespace Twitter.Connector {
                     sysConnectionPropsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1537,8 +1537,8 @@ namespace Twitter.Connector {
                     sysSqlInfoColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSqlInfoColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSqlInfoColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1552,12 +1552,12 @@ namespace Twitter.Connector {
                     sysQueryStatsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1571,16 +1571,16 @@ namespace Twitter.Connector {
                     sysSyncStatusColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1594,8 +1594,8 @@ namespace Twitter.Connector {
                     sysOptionsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysOptionsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysOptionsColumns.Add(ColumnFactory.L("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
             ColumnSource ret = new ColumnSource(sysOptionsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));

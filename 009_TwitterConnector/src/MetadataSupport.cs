@@ -97,15 +97,15 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The column factory of the metadata tables: L makes a column of a sys_ table (its place,
+    /// The column factory of the metadata tables: Column makes a column of a sys_ table (its place,
     /// size and type name, key, nullable, hidden, description, reference, default, read-only,
-    /// extra information, auto-increment), t the same with extra information from a bag; w reads
-    /// the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs that name a
-    /// table, T tells whether a column is among them.
+    /// extra information, auto-increment), ColumnWithExtraInfo the same with extra information from a bag;
+    /// PseudoColumnPairs reads the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs
+    /// that name a table, IsPseudoColumn tells whether a column is among them.
     /// </summary>
     internal static class ColumnFactory
     {
-        public static ColumnInfo L(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+        public static ColumnInfo Column(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
             SharePointProvider.RequestParameters extra, bool isAutoIncrement)
         {
@@ -113,7 +113,7 @@ namespace Twitter.Connector
                 false, false, StringHelper.PL(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
         }
 
-        public static ColumnInfo t(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+        public static ColumnInfo ColumnWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
             SharePointProvider.RequestParameters extra, bool isAutoIncrement, bool isDbGenerated, object source, ItemBag extraInfo)
         {
@@ -121,10 +121,10 @@ namespace Twitter.Connector
             if (extraInfo != null)
                 foreach (string key in extraInfo.Keys)
                     values.Add(key, extraInfo.q(key));
-            return L(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+            return Column(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
         }
 
-        public static IResultSink<string[]> w(string setting, string table)
+        public static IResultSink<string[]> PseudoColumnPairs(string setting, string table)
         {
             IResultSink<string[]> pairs = new IResultSink<string[]>();
             if (StringHelper.Ry(setting))
@@ -142,7 +142,7 @@ namespace Twitter.Connector
             return pairs;
         }
 
-        public static bool T(IResultSink<string[]> pairs, string column)
+        public static bool IsPseudoColumn(IResultSink<string[]> pairs, string column)
         {
             foreach (string[] pair in pairs)
                 if (pair[1] == "*" || StringHelper.PB(pair[1], column))
