@@ -1126,30 +1126,30 @@ namespace Twitter.Connector {
                 parsed = parser.GetReplicate();
             }
 
-            ReplicationStatus task = ReplicationStatus.U(this.connection, this.connection.rh());
-            task.r(parsed);
+            ReplicationStatus task = ReplicationStatus.Open(this.connection, this.connection.rh());
+            task.Select(parsed);
 
-            while (task.B()) {
+            while (task.Next()) {
                 ExecutionContext2 col = MetadataRows.NewRow();
-                col.eP("ReplicateId", task.q());
-                col.eP("Query", task.N());
-                col.eP("Source", task.U());
-                col.eP("Destination", task.i());
-                col.eP("Other", task.a());
-                if (task.w() != null) {
+                col.eP("ReplicateId", task.ReplicateId());
+                col.eP("Query", task.Query());
+                col.eP("Source", task.Source());
+                col.eP("Destination", task.Destination());
+                col.eP("Other", task.Other());
+                if (task.LastModTime() != null) {
                     // Timestamps use "yyyy-MM-dd'T'HH:mm:ssZ". Cells whose source value is null
                     // are left unset.
-                    col.eP("LastModTime", task.w().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.eP("LastModTime", task.LastModTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
-                if (task.Y() != null) {
-                    col.eP("LastRunTime", task.Y().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                if (task.LastRunTime() != null) {
+                    col.eP("LastRunTime", task.LastRunTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
-                col.eP("AffectedRows", "" + task.d());
-                if (task.K() != null) {
-                    col.eP("Info", task.K());
+                col.eP("AffectedRows", "" + task.AffectedRows());
+                if (task.Info() != null) {
+                    col.eP("Info", task.Info());
                 }
-                if (task.V() != null) {
-                    col.eP("Status", task.V());
+                if (task.Status() != null) {
+                    col.eP("Status", task.Status());
                 }
                 rows.Add(col);
             }

@@ -406,27 +406,28 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The status of the REPLICATE jobs a connection ran (sys_syncstatus): U gives the reader for
-    /// a connection's replication cache, r narrows it to one statement, B moves to the next job.
+    /// The status of the REPLICATE jobs a connection ran (sys_syncstatus): Open gives the reader for
+    /// a connection's replication cache, Select narrows it to one statement, Next moves to the next job;
+    /// the others give the current job's columns.
     /// The provider keeps no replication cache (its cache writers are not in the build), so
     /// there are no jobs to report.
     /// </summary>
     internal sealed class ReplicationStatus
     {
         private ReplicationStatus() { }
-        public static ReplicationStatus U(ConnectionInfo connection, object cache) { return new ReplicationStatus(); }
-        public void r(SqlReplicateStatement replicate) { }
-        public bool B() { return false; }
-        public string q() { return null; }
-        public string N() { return null; }
-        public string U() { return null; }
-        public string i() { return null; }
-        public string a() { return null; }
-        public DateTimeValue w() { return null; }
-        public DateTimeValue Y() { return null; }
-        public long d() { return 0; }
-        public string K() { return null; }
-        public string V() { return null; }
+        public static ReplicationStatus Open(ConnectionInfo connection, object cache) { return new ReplicationStatus(); }
+        public void Select(SqlReplicateStatement replicate) { }
+        public bool Next() { return false; }
+        public string ReplicateId() { return null; }
+        public string Query() { return null; }
+        public string Source() { return null; }
+        public string Destination() { return null; }
+        public string Other() { return null; }
+        public DateTimeValue LastModTime() { return null; }
+        public DateTimeValue LastRunTime() { return null; }
+        public long AffectedRows() { return 0; }
+        public string Info() { return null; }
+        public string Status() { return null; }
     }
 
     /// <summary>
