@@ -19,7 +19,7 @@ namespace Twitter.Connector {
         public MetadataDataAccess(IDataConnection t) : base(t, null) {
             if (t is ConnectionInfo) {
                 this.connection = (ConnectionInfo) t;
-                this.dataTypeExtension = this.connection.oI();
+                this.dataTypeExtension = this.connection.DataTypeExtension();
             }
         }
 
@@ -101,7 +101,7 @@ namespace Twitter.Connector {
         }
 
         public override DbOption GetDbOption() {
-            DbOption ret = this.connection.oh();
+            DbOption ret = this.connection.Options();
 
             return ret;
         }
@@ -402,7 +402,7 @@ namespace Twitter.Connector {
             try {
                 // A backend failure is wrapped in a ConnectorException with the original exception
                 // kept as the cause.
-                catalogs = this.connection.G();
+                catalogs = this.connection.Catalogs();
             } catch (Exception e) {
                 throw new ConnectorException("GetSchemas", StringHelper.KL(e), e);
             }
@@ -426,7 +426,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetSchemaRows(string catalog) {
             SchemaInfo[] schemas = null;
             try {
-                schemas = this.connection.B(catalog);
+                schemas = this.connection.Schemas(catalog);
             } catch (Exception e) {
                 throw new ConnectorException("GetCatalogs", StringHelper.KL(e), e);
             }
@@ -456,16 +456,16 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetTableRows(string catalog, string scname, string tbname, string[] tableTypes, IResultSink<CustomColumnMapping> customizedCols) {
             var filter = new TableListOptions();
-            filter.ExpandCatalogSchemas = this.connection.bO(DbOptions.ExpandCatalogSchemas, true);
+            filter.ExpandCatalogSchemas = this.connection.OptionAsBoolean(DbOptions.ExpandCatalogSchemas, true);
             filter.IncludeHidden = false;
             filter.SortTables = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
 
             TableList tables = null;
             try {
                 if (TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(DbOptions.CustomizedTableTypes, null) != null) {
-                    tables = this.connection.w(catalog, scname, tbname, tableTypes, filter);
+                    tables = this.connection.TablesOfCustomTypes(catalog, scname, tbname, tableTypes, filter);
                 } else {
-                    tables = this.connection.O(catalog, scname, tbname, tableTypes, filter);
+                    tables = this.connection.Tables(catalog, scname, tbname, tableTypes, filter);
                 }
             } catch (Exception e) {
                 throw new ConnectorException(VI.BVr("", 22268), StringHelper.KL(e), e);
@@ -504,7 +504,7 @@ namespace Twitter.Connector {
         /// It gives an empty set when there is no write history.
         /// </summary>
         private IResultSink<ExecutionContext2> GetIdentityRows() {
-            LastWrite history = this.connection.RR();
+            LastWrite history = this.connection.GetLastWrite();
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (history != null) {
@@ -553,7 +553,7 @@ namespace Twitter.Connector {
                     // When the history holds no rows, the outcome is read from the LastResultInfo
                     // result. If that cannot be opened or its metadata read, an empty set is
                     // returned instead of an error.
-                    MetadataQueryRunner stmt = this.connection.N();
+                    MetadataQueryRunner stmt = this.connection.QueryRunner();
                     IResultSet reader;
                     ColumnSource meta;
                     try {
@@ -602,7 +602,7 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetIndexRows(string catalog, string scname, string tbname) {
             IndexList indexes = null;
-            indexes = this.connection.w(catalog, scname, tbname);
+            indexes = this.connection.Indexes(catalog, scname, tbname);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 indexes.Filter(5, this.schemaNamePattern, "SchemaName");
@@ -637,7 +637,7 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetViewRows(string catalog, string scname, string tbname, IResultSink<CustomColumnMapping> customizedCols) {
             TableList views = null;
-            views = this.connection.T(catalog, scname, tbname); 
+            views = this.connection.Views(catalog, scname, tbname); 
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 views.Filter(5, this.schemaNamePattern, "SchemaName");
@@ -673,7 +673,7 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetTablesViewsRows(string catalog, string scname, string tbname) {
             TableList views = null;
-            views = this.connection.M(catalog, scname, tbname, false);
+            views = this.connection.TablesAndViews(catalog, scname, tbname, false);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 views.Filter(5, this.schemaNamePattern, "SchemaName");
@@ -683,7 +683,7 @@ namespace Twitter.Connector {
             }
 
             // Sorting is controlled by the connection's SortTables option, which defaults to true.
-            if (this.connection.bO(DbOptions.SortTables, true)) {
+            if (this.connection.OptionAsBoolean(DbOptions.SortTables, true)) {
                 views.Sort();
             }
 
@@ -766,9 +766,9 @@ namespace Twitter.Connector {
             ColumnSource cols = new ColumnSource();
             if (keyType >= 2) {
                 try {
-                    cols = this.connection.f(catalog, scname, tbname);
+                    cols = this.connection.TableColumns(catalog, scname, tbname);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
             } else {
                 ColumnListOptions description = new ColumnListOptions();
@@ -781,10 +781,10 @@ namespace Twitter.Connector {
                     description.ApiCallColumn = true;
                 }
                 try {
-                    ColumnInfo[] columnInfos = this.connection.V(catalog, scname, tbname, description);
+                    ColumnInfo[] columnInfos = this.connection.Columns(catalog, scname, tbname, description);
                     cols = new ColumnSource(columnInfos);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
             }
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -913,7 +913,7 @@ namespace Twitter.Connector {
         /// gives an empty set.
         /// </summary>
         private IResultSink<ExecutionContext2> GetPrimaryKeyRows(string catalog, string scname, string tbname) {
-            ColumnSource cols = this.connection.f(catalog, scname, tbname);
+            ColumnSource cols = this.connection.TableColumns(catalog, scname, tbname);
             ColumnSource pkcols = new ColumnSource();
             var colDescs = cols.r();
             for (int i = 0; i < colDescs.Length; i++) {
@@ -961,16 +961,16 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = null;
             if (keyType == 6) {
                 try {
-                    columns = this.connection.C(catalog, scname, tbname, 2);
+                    columns = this.connection.ForeignKeys(catalog, scname, tbname, 2);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_EXPORT");
             } else {
                 try {
-                    columns = this.connection.C(catalog, scname, tbname, 1);
+                    columns = this.connection.ForeignKeys(catalog, scname, tbname, 1);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_IMPORT");
             }
@@ -1016,7 +1016,7 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureRows(string catalog, string scname, string spname, string ptype) {
             IResultSink<ExecutionContext2> rows = null;
-            ProcedureList procs = this.connection.o(catalog, scname, spname, false);
+            ProcedureList procs = this.connection.Procedures(catalog, scname, spname, false);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 procs.Filter(5, this.schemaNamePattern, "SchemaName");
             }
@@ -1045,7 +1045,7 @@ namespace Twitter.Connector {
         /// filters on the parameter name.
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureParameterRows(string catalog, string scname, string spname, string pname) {
-            ProcedureParameterList aprams = this.connection.r(catalog, scname, spname);
+            ProcedureParameterList aprams = this.connection.ProcedureParameters(catalog, scname, spname);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 aprams.Filter(5, this.schemaNamePattern, "SchemaName");
             }
@@ -1126,7 +1126,7 @@ namespace Twitter.Connector {
                 parsed = parser.GetReplicate();
             }
 
-            ReplicationStatus task = ReplicationStatus.Open(this.connection, this.connection.rh());
+            ReplicationStatus task = ReplicationStatus.Open(this.connection, this.connection.ReplicationCache());
             task.Select(parsed);
 
             while (task.Next()) {
@@ -1771,8 +1771,8 @@ namespace Twitter.Connector {
             }
             rows.Add(CreateSqlInfoRow("AGGREGATE_FUNCTIONS", aggregates));
             rows.Add(CreateSqlInfoRow("COUNT", this.SupportsCapability("count") ? "YES" : "NO"));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.connection.bk(DbOptions.IdentifierOpenQuote, "[")));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.connection.bk(DbOptions.IdentifierCloseQuote, "]")));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.connection.OptionAsString(DbOptions.IdentifierOpenQuote, "[")));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.connection.OptionAsString(DbOptions.IdentifierCloseQuote, "]")));
 
             var operators = new TextBuilder();
             if (GetOperators() != null) {
@@ -1819,28 +1819,28 @@ namespace Twitter.Connector {
             bool supportsSubqueries = this.SupportsCapability("subqueries") || this.SupportsCapability("subqueriesfull");
             rows.Add(CreateSqlInfoRow("SUBQUERIES", supportsSubqueries ? subqueries : "NO"));
 
-            rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.connection.DF(DbOptions.StringFunctions))));
-            rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.connection.DF(DbOptions.NumericFunctions))));
-            rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.connection.DF(DbOptions.TimeDateFunctions))));
-            rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", this.connection.bk(DbOptions.ReplicationSkipTables, null)));
-            rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.connection.bk(DbOptions.ReplicationTimeCheckColumns, null)));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", this.connection.bk(DbOptions.IdentifierPattern, null)));
-            rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", this.connection.bO(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.connection.OptionAsList(DbOptions.StringFunctions))));
+            rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.connection.OptionAsList(DbOptions.NumericFunctions))));
+            rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.connection.OptionAsList(DbOptions.TimeDateFunctions))));
+            rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", this.connection.OptionAsString(DbOptions.ReplicationSkipTables, null)));
+            rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.connection.OptionAsString(DbOptions.ReplicationTimeCheckColumns, null)));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", this.connection.OptionAsString(DbOptions.IdentifierPattern, null)));
+            rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", this.connection.OptionAsBoolean(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
 
-            object dialect = this.connection.DH(DbOptions.Dialect);
+            object dialect = this.connection.OptionAsObject(DbOptions.Dialect);
             // Only a dialect configured as a plain string is reported. A Dialect object gets no
             // row.
             if (dialect != null && !(dialect is Dialect)) {
                 rows.Add(CreateSqlInfoRow("DIALECT", (string)dialect));
             }
 
-            rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", this.connection.bk(DbOptions.KeyProperties, null)));
-            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.connection.bO(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
-            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.connection.bO(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", this.connection.OptionAsString(DbOptions.KeyProperties, null)));
+            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.connection.OptionAsBoolean(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.connection.OptionAsBoolean(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
             rows.Add(CreateSqlInfoRow("DataSyncVersion".ToUpper(), ProviderInfo.GetConnectionValue("DataSyncVersion")));
             rows.Add(CreateSqlInfoRow("DataSyncCategory".ToUpper(), ProviderInfo.GetConnectionValue("DataSyncCategory")));
             rows.Add(CreateSqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(conn) ? "true" : "false"));
-            bool supportsBatch = this.connection.Ds("bulkinsert") || this.connection.Ds("bulkupdate") || this.connection.Ds("bulkdelete");
+            bool supportsBatch = this.connection.SupportsFeature("bulkinsert") || this.connection.SupportsFeature("bulkupdate") || this.connection.SupportsFeature("bulkdelete");
             rows.Add(CreateSqlInfoRow("SUPPORTS_BATCH_OPERATIONS", supportsBatch ? "YES" : "NO"));
             rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
             rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.connection.GetDbOption(DbOptions.PreferredCacheOptions)));
@@ -1887,7 +1887,7 @@ namespace Twitter.Connector {
         /// </summary>
         private static bool SupportsEnhancedSql(ConnectionInfo conn) {
             bool ret = false;
-            IDataAccess access = conn.Rc();
+            IDataAccess access = conn.CreateDataAccess();
             while (access != null) {
                 if (access is ExpressionDataAccess) {
                     ret = true;
@@ -1963,7 +1963,7 @@ namespace Twitter.Connector {
         }
 
         private bool SupportsCapability(string opt) {
-            bool ret = this.connection.Ds(opt);
+            bool ret = this.connection.SupportsFeature(opt);
             return ret;
         }
 

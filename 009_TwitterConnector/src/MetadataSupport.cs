@@ -345,7 +345,7 @@ namespace Twitter.Connector
 
         public IResultSet ReadTable(string table)
         {
-            return connection.Rc().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+            return connection.CreateDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
         }
     }
 
@@ -516,35 +516,35 @@ namespace Twitter.Connector
     {
         private LastWrite lastWrite;
 
-        public IDataTypeExtension oI() { return null; }
-        public DbOption oh() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
-        public bool bO(DbOptions option, bool defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(option, defaultValue); }
-        public string bk(DbOptions option, string defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsString(option, defaultValue); }
-        public object DH(DbOptions option) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option); }
+        public IDataTypeExtension DataTypeExtension() { return null; }
+        public DbOption Options() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
+        public bool OptionAsBoolean(DbOptions option, bool defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(option, defaultValue); }
+        public string OptionAsString(DbOptions option, string defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsString(option, defaultValue); }
+        public object OptionAsObject(DbOptions option) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option); }
 
-        public string DF(DbOptions option)
+        public string OptionAsList(DbOptions option)
         {
             string[] values = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsStringArray(option, null);
             return values == null ? null : string.Join(",", values);
         }
 
         /// <summary>Whether the provider supports a feature (ProviderInfo.GetSupportedFeatures).</summary>
-        public bool Ds(string feature)
+        public bool SupportsFeature(string feature)
         {
             return ("," + ProviderInfo.GetSupportedFeatures() + ",").IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0;
         }
 
         /// <summary>Writes a line to the connection's log at a level.</summary>
-        public void bQ(string message, int level) { GetLogger().Log(level, "", message); }
+        public void WriteLog(string message, int level) { GetLogger().Log(level, "", message); }
 
         /// <summary>The data access chain of the connection.</summary>
-        public IDataAccess Rc() { return TwitterProviderSetup.CreateDataAccess(this, DataAccessOptions.Default); }
+        public IDataAccess CreateDataAccess() { return TwitterProviderSetup.CreateDataAccess(this, DataAccessOptions.Default); }
 
-        public CatalogInfo[] G() { return new CatalogInfo[] { new CatalogInfo(Catalog, null) }; }
-        public SchemaInfo[] B(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
+        public CatalogInfo[] Catalogs() { return new CatalogInfo[] { new CatalogInfo(Catalog, null) }; }
+        public SchemaInfo[] Schemas(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
 
         /// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
-        public TableList O(string catalog, string schema, string table, string[] types, TableListOptions options)
+        public TableList Tables(string catalog, string schema, string table, string[] types, TableListOptions options)
         {
             TableList tables = new TableList(new TableInfo[0]);
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
@@ -554,21 +554,21 @@ namespace Twitter.Connector
             return tables;
         }
 
-        public TableList w(string catalog, string schema, string table, string[] types, TableListOptions options) { return O(catalog, schema, table, types, options); }
-        public TableList T(string catalog, string schema, string view) { return new TableList(GetViews(catalog, schema, view)); }
+        public TableList TablesOfCustomTypes(string catalog, string schema, string table, string[] types, TableListOptions options) { return Tables(catalog, schema, table, types, options); }
+        public TableList Views(string catalog, string schema, string view) { return new TableList(GetViews(catalog, schema, view)); }
 
-        public TableList M(string catalog, string schema, string table, bool hidden)
+        public TableList TablesAndViews(string catalog, string schema, string table, bool hidden)
         {
             TableList tables = new TableList(GetTables(catalog, schema, table));
             tables.Add(GetViews(catalog, schema, table));
             return tables;
         }
 
-        public IndexList w(string catalog, string schema, string table) { return new IndexList(Rc().GetIndexes(catalog, schema, table)); }
-        public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
+        public IndexList Indexes(string catalog, string schema, string table) { return new IndexList(CreateDataAccess().GetIndexes(catalog, schema, table)); }
+        public ColumnSource TableColumns(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
 
         /// <summary>A table's columns, without hidden ones unless asked (options.IncludeHidden).</summary>
-        public ColumnInfo[] V(string catalog, string schema, string table, ColumnListOptions options)
+        public ColumnInfo[] Columns(string catalog, string schema, string table, ColumnListOptions options)
         {
             List<ColumnInfo> columns = new List<ColumnInfo>(AllColumns(catalog, schema, table));
             if (!options.IncludeHidden) columns.RemoveAll(c => c.GetIsHidden());
@@ -587,18 +587,18 @@ namespace Twitter.Connector
         }
 
         /// <summary>The foreign keys of a table (type 1: imported, 2: exported): the scripts declare none.</summary>
-        public ForeignKeyInfo[] C(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
+        public ForeignKeyInfo[] ForeignKeys(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
 
-        public ProcedureList o(string catalog, string schema, string procedure, bool hidden) { return new ProcedureList(GetProcedures(catalog, schema, procedure)); }
-        public ProcedureParameterList r(string catalog, string schema, string procedure) { return new ProcedureParameterList(GetProcedureParameters(catalog, schema, procedure)); }
+        public ProcedureList Procedures(string catalog, string schema, string procedure, bool hidden) { return new ProcedureList(GetProcedures(catalog, schema, procedure)); }
+        public ProcedureParameterList ProcedureParameters(string catalog, string schema, string procedure) { return new ProcedureParameterList(GetProcedureParameters(catalog, schema, procedure)); }
 
         /// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
-        public LastWrite RR() { return lastWrite; }
+        public LastWrite GetLastWrite() { return lastWrite; }
         internal void SetLastWrite(LastWrite write) { lastWrite = write; }
 
-        public MetadataQueryRunner N() { return new MetadataQueryRunner(this); }
+        public MetadataQueryRunner QueryRunner() { return new MetadataQueryRunner(this); }
 
         /// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
-        public object rh() { return null; }
+        public object ReplicationCache() { return null; }
     }
 }
