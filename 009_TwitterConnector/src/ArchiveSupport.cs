@@ -1,4 +1,4 @@
-// The archive writer TrackingWriter is built on (ArchiveWriterBase, IArchiveWriter, ArchiveEntry and the writer f it hands each
+// The archive writer TrackingWriter is built on (ArchiveWriterBase, IArchiveWriter, ArchiveEntry and the writer Output it hands each
 // call to), which isn't in the first commit: a ZIP archive written over System.IO.Compression,
 // as 004's zip writers are. The archive may start at an offset in its file (an archive behind a
 // prefix written elsewhere): its header offsets then count from the file's start.
@@ -41,47 +41,47 @@ namespace Twitter.Connector
     /// <summary>Checks an archive offset.</summary>
     internal static class ArchiveOffsetCheck
     {
-        public static void G(long offset)
+        public static void Check(long offset)
         {
             if (offset < 0)
                 throw new ArgumentOutOfRangeException("offset", "An archive offset can not be negative.");
         }
     }
 
-    /// <summary>The offsets an archive was started at (l adds one).</summary>
+    /// <summary>The offsets an archive was started at (Add adds one).</summary>
     internal sealed class ArchiveOffsets
     {
         internal readonly List<long> Offsets = new List<long>();
 
-        public void l(long offset)
+        public void Add(long offset)
         {
             Offsets.Add(offset);
         }
     }
 
     /// <summary>
-    /// The base of an archive writer: its inner writer (f) over the target stream, the offset to
-    /// start the archive at before the next entry (l, 0 for none) and the offsets taken (q).
+    /// The base of an archive writer: its inner writer (Output) over the target stream, the offset to
+    /// start the archive at before the next entry (PendingOffset, 0 for none) and the offsets taken (Offsets).
     /// </summary>
     internal class ArchiveWriterBase
     {
-        internal ArchiveOutput f = new ArchiveOutput();
-        internal long l;
-        internal ArchiveOffsets q = new ArchiveOffsets();
+        internal ArchiveOutput Output = new ArchiveOutput();
+        internal long PendingOffset;
+        internal ArchiveOffsets Offsets = new ArchiveOffsets();
 
         /// <summary>Ends the entry being written.</summary>
         public virtual void CompleteWriting()
         {
-            f.vg();
+            Output.EndEntry();
         }
     }
 
     /// <summary>
-    /// The ZIP writer: uD starts an entry, II and WA write into it, vg ends it, WH writes the
-    /// central directory, vH also closes the target; uy is the compression level (0 stores), uj
-    /// the archive's comment, uW the offset the archive starts at in its file and q starts it
-    /// there; ue buffers the archive in memory until WH, uP writes it forward only (entries with
-    /// data descriptors, for a target that can't seek).
+    /// The ZIP writer: StartEntry starts an entry, Write and WriteLength write into it, EndEntry ends it,
+    /// Finish writes the central directory, Close also closes the target; SetLevel sets the compression
+    /// level (0 stores), SetComment the archive's comment, SetOffset the offset the archive starts at in
+    /// its file and Start starts it there; SetBuffered buffers the archive in memory until Finish,
+    /// SetForwardOnly writes it forward only (entries with data descriptors, for a target that can't seek).
     /// </summary>
     internal sealed class ArchiveOutput
     {
@@ -95,27 +95,27 @@ namespace Twitter.Connector
         private bool buffered;
         private bool streaming;
 
-        public void ue(bool enabled)
+        public void SetBuffered(bool enabled)
         {
             buffered = enabled;
         }
 
-        public void uP(bool enabled)
+        public void SetForwardOnly(bool enabled)
         {
             streaming = enabled;
         }
 
-        public void uy(int compression)
+        public void SetLevel(int compression)
         {
             level = compression <= 0 ? CompressionLevel.NoCompression : compression < 6 ? CompressionLevel.Fastest : CompressionLevel.Optimal;
         }
 
-        public void uj(string text)
+        public void SetComment(string text)
         {
             comment = text;
         }
 
-        public void uW(long archiveOffset)
+        public void SetOffset(long archiveOffset)
         {
             if (archive != null)
                 throw new InvalidOperationException("The archive is already started.");
@@ -123,7 +123,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Starts the archive (at the offset set).</summary>
-        public void q()
+        public void Start()
         {
             if (archive != null)
                 return;
@@ -135,16 +135,16 @@ namespace Twitter.Connector
             archive = new ZipArchive(new OffsetStream(output, offset, streaming), ZipArchiveMode.Create, true, Encoding.UTF8);
         }
 
-        public void uD(ArchiveEntry next)
+        public void StartEntry(ArchiveEntry next)
         {
-            vg();
-            q();
+            EndEntry();
+            Start();
             ZipArchiveEntry created = archive.CreateEntry(next.Name, level);
             created.LastWriteTime = next.Time;
             entry = created.Open();
         }
 
-        public void II(byte[] bytes, int offset, int length)
+        public void Write(byte[] bytes, int offset, int length)
         {
             if (entry == null)
                 throw new InvalidOperationException("No archive entry is open.");
@@ -152,12 +152,12 @@ namespace Twitter.Connector
         }
 
         /// <summary>Writes a length as four bytes, little-endian.</summary>
-        public void WA(int length)
+        public void WriteLength(int length)
         {
-            II(new byte[] { (byte)length, (byte)(length >> 8), (byte)(length >> 16), (byte)(length >> 24) }, 0, 4);
+            Write(new byte[] { (byte)length, (byte)(length >> 8), (byte)(length >> 16), (byte)(length >> 24) }, 0, 4);
         }
 
-        public void vg()
+        public void EndEntry()
         {
             if (entry != null)
             {
@@ -167,11 +167,11 @@ namespace Twitter.Connector
         }
 
         /// <summary>Writes the central directory (and the comment), and hands a buffered archive to the target.</summary>
-        public void WH()
+        public void Finish()
         {
             if (archive == null)
                 return;
-            vg();
+            EndEntry();
             archive.Dispose();
             archive = null;
             if (!string.IsNullOrEmpty(comment))
@@ -189,9 +189,9 @@ namespace Twitter.Connector
             }
         }
 
-        public void vH()
+        public void Close()
         {
-            WH();
+            Finish();
             if (Target != null)
                 Target.Close();
         }

@@ -4,69 +4,69 @@ namespace Twitter.Connector
   {
 		public void SetBufferingEnabled(bool c)
     {
-			this.f.ue(c);
+			this.Output.SetBuffered(c);
     }
 
 		public void SetStreamingEnabled(bool c)
     {
-			this.f.uP(c);
+			this.Output.SetForwardOnly(c);
     }
 
     public override void CompleteWriting()
     {
-      // The base writer completes before the inner writer f does.
+      // The base writer completes before the inner writer Output does.
       base.CompleteWriting();
-			this.f.WH();
+			this.Output.Finish();
     }
 
 		public void AddEntry(ArchiveEntry c)
     {
-      // A pending offset in l is written once before the next entry, then cleared so it is not
+      // A pending offset in PendingOffset is written once before the next entry, then cleared so it is not
       // written again.
-      if (this.l != 0L)
+      if (this.PendingOffset != 0L)
       {
-        ArchiveOffsetCheck.G(this.l);
-        this.q.l(this.l);
-				this.f.uW(this.l);
-				this.f.q();
-        this.l = 0L;
+        ArchiveOffsetCheck.Check(this.PendingOffset);
+        this.Offsets.Add(this.PendingOffset);
+				this.Output.SetOffset(this.PendingOffset);
+				this.Output.Start();
+        this.PendingOffset = 0L;
       }
-			this.f.uD(c);
+			this.Output.StartEntry(c);
     }
 
     public void WriteBytes(byte[] bytes, int offset, int length)
     {
-			this.f.II(bytes, offset, length);
+			this.Output.Write(bytes, offset, length);
     }
 
 		public void WriteLength(int x)
     {
-			this.f.WA(x);
+			this.Output.WriteLength(x);
     }
 
 		public void SetLevel(int i)
     {
-			this.f.uy(i);
+			this.Output.SetLevel(i);
     }
 
 		public void Reset()
     {
-			this.f.vg();
+			this.Output.EndEntry();
     }
 
 		public void Close()
     {
-			this.f.vH();
+			this.Output.Close();
     }
 
 		public void SetName(string s)
     {
-			this.f.uj(s);
+			this.Output.SetComment(s);
     }
 
 		public void WriteOffset(long l)
     {
-			this.f.uW(l);
+			this.Output.SetOffset(l);
     }
   }
 }
