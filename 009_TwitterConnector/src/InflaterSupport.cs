@@ -6,19 +6,20 @@ namespace Twitter.Connector
 {
     /// <summary>
     /// Base of the inflating streams that check a checksum (Crc32Verifier): the compressed bytes are
-    /// written in; Close inflates (raw Deflate) what came before the trailer of j bytes into the
-    /// output c, keeping the CRC-32 of the inflated bytes in e, then calls VerifyChecksum (which
-    /// reads the trailer with Y and r) and VerifyAndFinish. G is a checksum known before the data
-    /// (0: none), B is set once finished, ctu makes finishing also finish the output.
+    /// written in; Close inflates (raw Deflate) what came before the trailer of TrailerLength bytes
+    /// into the Output, keeping the CRC-32 of the inflated bytes in Crc, then calls VerifyChecksum
+    /// (which reads the trailer with ReadTrailer and ReadLittleEndian) and VerifyAndFinish.
+    /// ExpectedChecksum is a checksum known before the data (0: none), Finished is set once
+    /// finished, FinishOutput makes finishing also finish the output.
     /// </summary>
     internal abstract class ChecksumInflaterStream : Stream
     {
-        protected static int j;
-        protected internal System.IO.Hashing.Crc32 e = new System.IO.Hashing.Crc32();
-        protected internal int G;
-        protected internal bool B;
-        protected internal bool ctu;
-        protected internal InflateOutput c;
+        protected static int TrailerLength;
+        protected internal System.IO.Hashing.Crc32 Crc = new System.IO.Hashing.Crc32();
+        protected internal int ExpectedChecksum;
+        protected internal bool Finished;
+        protected internal bool FinishOutput;
+        protected internal InflateOutput Output;
         private readonly MemoryStream input = new MemoryStream();
 
         protected internal abstract void VerifyChecksum();
@@ -26,7 +27,7 @@ namespace Twitter.Connector
         public abstract void VerifyAndFinish();
 
         /// <summary>The last count bytes written: the trailer.</summary>
-        protected internal byte[] Y(int count)
+        protected internal byte[] ReadTrailer(int count)
         {
             byte[] data = input.ToArray();
             byte[] trailer = new byte[count];
@@ -35,7 +36,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>A little-endian number of length bytes at offset.</summary>
-        protected internal long r(byte[] b, int offset, int length)
+        protected internal long ReadLittleEndian(byte[] b, int offset, int length)
         {
             long value = 0;
             for (int i = length - 1; i >= 0; i--)
@@ -47,18 +48,18 @@ namespace Twitter.Connector
 
         public override void Close()
         {
-            if (!B)
+            if (!Finished)
             {
                 byte[] data = input.ToArray();
-                using (DeflateStream inflater = new DeflateStream(new MemoryStream(data, 0, Math.Max(0, data.Length - j)), CompressionMode.Decompress))
+                using (DeflateStream inflater = new DeflateStream(new MemoryStream(data, 0, Math.Max(0, data.Length - TrailerLength)), CompressionMode.Decompress))
                 {
                     byte[] buffer = new byte[8192];
                     int n;
                     while ((n = inflater.Read(buffer, 0, buffer.Length)) > 0)
                     {
-                        e.Append(new ReadOnlySpan<byte>(buffer, 0, n));
-                        if (c != null)
-                            c.Write(buffer, 0, n);
+                        Crc.Append(new ReadOnlySpan<byte>(buffer, 0, n));
+                        if (Output != null)
+                            Output.Write(buffer, 0, n);
                     }
                 }
                 VerifyChecksum();
@@ -69,7 +70,7 @@ namespace Twitter.Connector
 
         public override bool CanRead { get { return false; } }
         public override bool CanSeek { get { return false; } }
-        public override bool CanWrite { get { return !B; } }
+        public override bool CanWrite { get { return !Finished; } }
         public override long Length { get { throw new NotSupportedException(); } }
         public override long Position { get { throw new NotSupportedException(); } set { throw new NotSupportedException(); } }
         public override void Flush() { }
@@ -78,7 +79,7 @@ namespace Twitter.Connector
         public override void SetLength(long value) { throw new NotSupportedException(); }
     }
 
-    /// <summary>Where an inflating stream writes the inflated bytes; WH finishes it (flushes the stream).</summary>
+    /// <summary>Where an inflating stream writes the inflated bytes; Finish finishes it (flushes the stream).</summary>
     internal sealed class InflateOutput
     {
         private readonly Stream target;
@@ -87,12 +88,12 @@ namespace Twitter.Connector
 
         public void Write(byte[] buffer, int offset, int count) { target.Write(buffer, offset, count); }
 
-        public void WH() { target.Flush(); }
+        public void Finish() { target.Flush(); }
     }
 
     internal static class ChecksumExtensions
     {
         /// <summary>The CRC-32 so far.</summary>
-        public static long Fe(this System.IO.Hashing.Crc32 crc) { return crc.GetCurrentHashAsUInt32(); }
+        public static long CurrentValue(this System.IO.Hashing.Crc32 crc) { return crc.GetCurrentHashAsUInt32(); }
     }
 }
