@@ -69,10 +69,10 @@ namespace Twitter.Connector
 				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("\",");
 				
 				string inlinecount = "";
-				string count = ApiClient.yO("odata:return_count", true);
+				string count = RequestInput.yO("odata:return_count", true);
 				if (this.r < ODataFeedWriter.P)
 				{
-					String rtcount = ApiClient.yO("odata:inlinecount", true);
+					String rtcount = RequestInput.yO("odata:inlinecount", true);
 					if (StringHelper.PG(rtcount, "allpages"))
 					{
 						inlinecount = "\"odata.count\":" + (count == null ? "0" : count) + ",";
@@ -80,7 +80,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					if (StringHelper.PL(ApiClient.yO("odata:count", true), false) || !StringHelper.Ry(ApiClient.yO("odata:return_count", false)))
+					if (StringHelper.PL(RequestInput.yO("odata:count", true), false) || !StringHelper.Ry(RequestInput.yO("odata:return_count", false)))
 					{
 						inlinecount = "\"@odata.count\":" + (count == null ? "0" : count) + ",";
 					}
@@ -402,10 +402,10 @@ namespace Twitter.Connector
 							F.Ft(",\r\n\"__next\": \"").Ft(nexturl).Ft("\"");
 						}
 
-						string count = ApiClient.yO("odata:count", true);
+						string count = RequestInput.yO("odata:count", true);
 						if (Helpers.X(count))
 						{
-							count = ApiClient.yO("odata:return_count", true);
+							count = RequestInput.yO("odata:return_count", true);
 						}
 
 						if (!Helpers.X(count))
@@ -431,7 +431,7 @@ namespace Twitter.Connector
 
 		private string GetCallback()
 		{
-			string callback = ApiClient.yO("odata:callback", true);
+			string callback = RequestInput.yO("odata:callback", true);
 			if (Helpers.X(callback))
 			{
 				return callback;

@@ -29,7 +29,7 @@ namespace Twitter.Connector
         /// <summary>The service's base address (ends in /).</summary>
         internal string R = "";
         /// <summary>The request's input item (the $-options as odata:*).</summary>
-        internal Item ApiClient = new Item();
+        internal Item RequestInput = new Item();
         /// <summary>One entry rather than a feed.</summary>
         internal bool W = false;
         /// <summary>Rows written.</summary>
@@ -54,7 +54,7 @@ namespace Twitter.Connector
         public virtual void InitializeEntry(ExecutionContext context)
         {
             Item output = context.PeekOutput();
-            ApiClient = context.GetInput() ?? new Item();
+            RequestInput = context.GetInput() ?? new Item();
             R = output.h("odata:link") ?? "";
             if (R.Length > 0 && !R.EndsWith("/"))
                 R += "/";
@@ -64,7 +64,7 @@ namespace Twitter.Connector
             bmx = bmv;
             W = StringHelper2.V(output.h("odata:entry"), "true");
             ReadVersion(context);
-            string select = ApiClient.h("odata:select") ?? "";
+            string select = RequestInput.h("odata:select") ?? "";
             if (select.Length > 0)
             {
                 bnc = false;
@@ -72,7 +72,7 @@ namespace Twitter.Connector
                     if (column.Trim().Length > 0)
                         bna.E(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
-            string expand = ApiClient.h("odata:expand") ?? "";
+            string expand = RequestInput.h("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
                     D.E(table.Trim(), table.Trim());
