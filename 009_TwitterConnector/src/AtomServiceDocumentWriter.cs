@@ -32,7 +32,7 @@ namespace Twitter.Connector
 				this.WriteCollectionEntry(pRow.h("odata:name"));
             }
             else if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) 
-				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.r >= P)
+				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.ODataVersion >= Version4)
             {
 				this.WriteWorkspaceItem("metadata:singleton", pRow.h("odata:name"));
             }
@@ -52,14 +52,14 @@ namespace Twitter.Connector
             F.Ft("\" ");
             F.Ft("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
             F.Ft("xmlns:app=\"http://www.w3.org/2007/app\" ");
-            if (this.r >= P)
+            if (this.ODataVersion >= Version4)
             {
                 F.Ft("xmlns:metadata=\"").Ft("http://docs.oasis-open.org/odata/ns/metadata").Ft("\" ");
                 F.Ft("metadata:context=\"$metadata\" ");
             }
             F.Ft("xmlns=\"http://www.w3.org/2007/app\">\r\n");
-            F.Ft(Y + "<workspace>\r\n");
-            F.Ft(bmo + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
+            F.Ft(SingleIndent + "<workspace>\r\n");
+            F.Ft(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
         }
 
         protected internal virtual void WriteCollectionEntry(string pCollection)
@@ -69,18 +69,18 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
 		{
-            F.Ft(bmo+"<"+pType+" href=\"");
+            F.Ft(DoubleIndent+"<"+pType+" href=\"");
             F.Ft(Helpers.o(pCollection));
             F.Ft("\">\r\n");
-            F.Ft(bmp + "<atom:title>");
+            F.Ft(TripleIndent + "<atom:title>");
             F.Ft(Helpers.o(pCollection));
             F.Ft("</atom:title>\r\n");
-            F.Ft(bmo + "</" + pType + ">\r\n");
+            F.Ft(DoubleIndent + "</" + pType + ">\r\n");
 		}
 
         protected internal virtual void WriteWorkspaceEnd()
 		{
-			F.Ft(Y+"</workspace>\r\n</service>\r\n");
+			F.Ft(SingleIndent+"</workspace>\r\n</service>\r\n");
 		}
 
         protected internal void InitializeService(ExecutionContext pResult)

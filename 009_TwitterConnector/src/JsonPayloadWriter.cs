@@ -56,9 +56,9 @@ namespace Twitter.Connector
 				F.Ft(callback).Ft("(");
 			}
 
-			if (this.r >= ODataFeedWriter.bml)
+			if (this.ODataVersion >= ODataFeedWriter.Version3)
 			{
-				if (this.r >= ODataFeedWriter.P)
+				if (this.ODataVersion >= ODataFeedWriter.Version4)
 				{
 					F.Ft("{\"@odata.context\":\"");
 				}
@@ -70,7 +70,7 @@ namespace Twitter.Connector
 				
 				string inlinecount = "";
 				string count = RequestInput.yO("odata:return_count", true);
-				if (this.r < ODataFeedWriter.P)
+				if (this.ODataVersion < ODataFeedWriter.Version4)
 				{
 					String rtcount = RequestInput.yO("odata:inlinecount", true);
 					if (StringHelper.PG(rtcount, "allpages"))
@@ -93,7 +93,7 @@ namespace Twitter.Connector
 			}
             else
             {
-                if (this.r == ODataFeedWriter.N)
+                if (this.ODataVersion == ODataFeedWriter.Version1)
                 {
                     F.Ft("{\r\n");
                     F.Ft("");
@@ -133,9 +133,9 @@ namespace Twitter.Connector
 
             if (W)
             {
-                if (this.r >= ODataFeedWriter.bml)
+                if (this.ODataVersion >= ODataFeedWriter.Version3)
                 {
-                    if (this.r >= ODataFeedWriter.P)
+                    if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
                         F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/$entity\"");
                     }
@@ -151,7 +151,7 @@ namespace Twitter.Connector
                 }
             }
 
-            if (this.r < ODataFeedWriter.bml)
+            if (this.ODataVersion < ODataFeedWriter.Version3)
             {
                 WriteMetadata(entityUri, entityTypeName, "");
             }
@@ -186,7 +186,7 @@ namespace Twitter.Connector
                     // is one
                     count = 1;
                 }
-                if (this.r < ODataFeedWriter.bml)
+                if (this.ODataVersion < ODataFeedWriter.Version3)
                 {
                     this.q();
                 }
@@ -220,7 +220,7 @@ namespace Twitter.Connector
                 {
                     bm.Ft("{");
 
-                    if (this.r < ODataFeedWriter.bml)
+                    if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
                         string key = pRow.l(tablename + "_key", (c + 1));
                         if (!StringHelper.Ry(key))
@@ -288,7 +288,7 @@ namespace Twitter.Connector
                         F.Ft("null");
                     }
 				}
-				if (this.r > ODataFeedWriter.L)
+				if (this.ODataVersion > ODataFeedWriter.Version2)
 				{
 					this.q();
 				}
@@ -317,7 +317,7 @@ namespace Twitter.Connector
 					srsrow = pRow.yQ(tableName, true); // metadata table name
 				}
 
-				if (this.r < ODataFeedWriter.bml || foundOne)
+				if (this.ODataVersion < ODataFeedWriter.Version3 || foundOne)
 				{
 					this.q();
 				}
@@ -337,7 +337,7 @@ namespace Twitter.Connector
 				RemoveTrailingComma(F); // clear out the last comma 
 			}
 
-			if (W && this.r <= ODataFeedWriter.L)
+			if (W && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
 				F.Ft("}");
 			}
@@ -362,7 +362,7 @@ namespace Twitter.Connector
                 return;
 			if (!W)
 			{
-				if (this.r >= ODataFeedWriter.bml)
+				if (this.ODataVersion >= ODataFeedWriter.Version3)
 				{
 					string nexturl = U(pResultset);
 					if (Helpers.X(nexturl))
@@ -372,7 +372,7 @@ namespace Twitter.Connector
 					else
 					{
 						F.Ft("],\r\n");
-						if (this.r >= ODataFeedWriter.P)
+						if (this.ODataVersion >= ODataFeedWriter.Version4)
 						{
 							F.Ft("\"@odata.nextLink\":\"");
 						}
@@ -386,7 +386,7 @@ namespace Twitter.Connector
 				else
 				{
 					F.Ft("\r\n]");
-					if (this.r == ODataFeedWriter.N)
+					if (this.ODataVersion == ODataFeedWriter.Version1)
 					{
 						F.Ft("}");
 					}

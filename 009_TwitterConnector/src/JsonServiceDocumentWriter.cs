@@ -27,11 +27,11 @@ namespace Twitter.Connector
 					F.Ft(",");
 				}
 
-				if (this.r > bml)
+				if (this.ODataVersion > Version3)
 				{
 					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"kind\":\"").Ft(JsonEscaper.X(pRow.h("odata:kind"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
 				}
-				else if (this.r > L)
+				else if (this.ODataVersion > Version2)
 				{
 					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
 				}
@@ -61,11 +61,11 @@ namespace Twitter.Connector
         // Write the service definition
 		protected internal override void WriteServiceHeader(String pDefaultName)
 		{
-			if (this.r >= ServiceDocumentWriter.P)
+			if (this.ODataVersion >= ServiceDocumentWriter.Version4)
 			{
 				F.Ft("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
 			}
-			else if (this.r > ServiceDocumentWriter.L)
+			else if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
 				F.Ft("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
 			}
@@ -79,7 +79,7 @@ namespace Twitter.Connector
 
 		protected internal override void WriteWorkspaceEnd()
 		{
-			if (this.r > ServiceDocumentWriter.L)
+			if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
 				F.Ft("]}");
 			}

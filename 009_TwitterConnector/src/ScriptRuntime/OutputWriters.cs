@@ -18,26 +18,26 @@ namespace Twitter.Connector
     /// <summary>Base of the output writers: the text written so far and the OData version asked for.</summary>
     internal class BaseHandler
     {
-        /// <summary>OData versions: N the first JSON form, L version 2, bml version 3, P version 4.</summary>
-        internal static int N = 1;
-        internal static int L = 2;
-        internal static int bml = 3;
-        internal static int P = 4;
+        /// <summary>OData versions: Version1 the first JSON form, then versions 2, 3 and 4.</summary>
+        internal static int Version1 = 1;
+        internal static int Version2 = 2;
+        internal static int Version3 = 3;
+        internal static int Version4 = 4;
         /// <summary>Indents of the service document.</summary>
-        internal static string Y = "  ";
-        internal static string bmo = "    ";
-        internal static string bmp = "      ";
+        internal static string SingleIndent = "  ";
+        internal static string DoubleIndent = "    ";
+        internal static string TripleIndent = "      ";
 
         internal TextBuilder F = new TextBuilder();
         /// <summary>The OData version of the request.</summary>
-        internal int r = L;
+        internal int ODataVersion = Version2;
 
         /// <summary>The OData version the context's output item names (odata:version), if any.</summary>
         protected void ReadVersion(ExecutionContext context)
         {
             int version;
             if (int.TryParse(context.PeekOutput().h("odata:version"), out version))
-                r = version;
+                ODataVersion = version;
         }
 
         /// <summary>Writes the text held so far to the response and empties it.</summary>
