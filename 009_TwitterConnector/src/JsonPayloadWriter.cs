@@ -7,7 +7,7 @@ namespace Twitter.Connector
     /// <summary>
 	/// REST response wrapper for OData JSON
 	/// </summary>
-	internal class JsonPayloadWriter : xwn
+	internal class JsonPayloadWriter : ODataFeedWriter
 	{
         public static string MetadataKey = "__metadata";
         public static string UriPropertyName = "uri";
@@ -56,9 +56,9 @@ namespace Twitter.Connector
 				F.Ft(callback).Ft("(");
 			}
 
-			if (this.r >= xwn.bml)
+			if (this.ODataVersion >= ODataFeedWriter.Version3)
 			{
-				if (this.r >= xwn.P)
+				if (this.ODataVersion >= ODataFeedWriter.Version4)
 				{
 					F.Ft("{\"@odata.context\":\"");
 				}
@@ -69,10 +69,10 @@ namespace Twitter.Connector
 				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("\",");
 				
 				string inlinecount = "";
-				string count = ApiClient.yO("odata:return_count", true);
-				if (this.r < xwn.P)
+				string count = RequestInput.yO("odata:return_count", true);
+				if (this.ODataVersion < ODataFeedWriter.Version4)
 				{
-					String rtcount = ApiClient.yO("odata:inlinecount", true);
+					String rtcount = RequestInput.yO("odata:inlinecount", true);
 					if (StringHelper.PG(rtcount, "allpages"))
 					{
 						inlinecount = "\"odata.count\":" + (count == null ? "0" : count) + ",";
@@ -80,7 +80,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					if (StringHelper.PL(ApiClient.yO("odata:count", true), false) || !StringHelper.Ry(ApiClient.yO("odata:return_count", false)))
+					if (StringHelper.PL(RequestInput.yO("odata:count", true), false) || !StringHelper.Ry(RequestInput.yO("odata:return_count", false)))
 					{
 						inlinecount = "\"@odata.count\":" + (count == null ? "0" : count) + ",";
 					}
@@ -93,7 +93,7 @@ namespace Twitter.Connector
 			}
             else
             {
-                if (this.r == xwn.N)
+                if (this.ODataVersion == ODataFeedWriter.Version1)
                 {
                     F.Ft("{\r\n");
                     F.Ft("");
@@ -133,9 +133,9 @@ namespace Twitter.Connector
 
             if (W)
             {
-                if (this.r >= xwn.bml)
+                if (this.ODataVersion >= ODataFeedWriter.Version3)
                 {
-                    if (this.r >= xwn.P)
+                    if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
                         F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/$entity\"");
                     }
@@ -151,7 +151,7 @@ namespace Twitter.Connector
                 }
             }
 
-            if (this.r < xwn.bml)
+            if (this.ODataVersion < ODataFeedWriter.Version3)
             {
                 WriteMetadata(entityUri, entityTypeName, "");
             }
@@ -186,7 +186,7 @@ namespace Twitter.Connector
                     // is one
                     count = 1;
                 }
-                if (this.r < xwn.bml)
+                if (this.ODataVersion < ODataFeedWriter.Version3)
                 {
                     this.q();
                 }
@@ -220,7 +220,7 @@ namespace Twitter.Connector
                 {
                     bm.Ft("{");
 
-                    if (this.r < xwn.bml)
+                    if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
                         string key = pRow.l(tablename + "_key", (c + 1));
                         if (!StringHelper.Ry(key))
@@ -288,7 +288,7 @@ namespace Twitter.Connector
                         F.Ft("null");
                     }
 				}
-				if (this.r > xwn.L)
+				if (this.ODataVersion > ODataFeedWriter.Version2)
 				{
 					this.q();
 				}
@@ -300,7 +300,7 @@ namespace Twitter.Connector
 			while (i.LH())
 			{
 				string key = (string)i.Lg();
-				xwn.kJ kv = p(key);
+				ODataFeedWriter.FeedColumn kv = p(key);
 
 				string tableName = StringHelper.Rp(kv.Y);
 				if (base.D.M() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
@@ -317,7 +317,7 @@ namespace Twitter.Connector
 					srsrow = pRow.yQ(tableName, true); // metadata table name
 				}
 
-				if (this.r < xwn.bml || foundOne)
+				if (this.ODataVersion < ODataFeedWriter.Version3 || foundOne)
 				{
 					this.q();
 				}
@@ -337,7 +337,7 @@ namespace Twitter.Connector
 				RemoveTrailingComma(F); // clear out the last comma 
 			}
 
-			if (W && this.r <= xwn.L)
+			if (W && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
 				F.Ft("}");
 			}
@@ -362,7 +362,7 @@ namespace Twitter.Connector
                 return;
 			if (!W)
 			{
-				if (this.r >= xwn.bml)
+				if (this.ODataVersion >= ODataFeedWriter.Version3)
 				{
 					string nexturl = U(pResultset);
 					if (Helpers.X(nexturl))
@@ -372,7 +372,7 @@ namespace Twitter.Connector
 					else
 					{
 						F.Ft("],\r\n");
-						if (this.r >= xwn.P)
+						if (this.ODataVersion >= ODataFeedWriter.Version4)
 						{
 							F.Ft("\"@odata.nextLink\":\"");
 						}
@@ -386,7 +386,7 @@ namespace Twitter.Connector
 				else
 				{
 					F.Ft("\r\n]");
-					if (this.r == xwn.N)
+					if (this.ODataVersion == ODataFeedWriter.Version1)
 					{
 						F.Ft("}");
 					}
@@ -402,10 +402,10 @@ namespace Twitter.Connector
 							F.Ft(",\r\n\"__next\": \"").Ft(nexturl).Ft("\"");
 						}
 
-						string count = ApiClient.yO("odata:count", true);
+						string count = RequestInput.yO("odata:count", true);
 						if (Helpers.X(count))
 						{
-							count = ApiClient.yO("odata:return_count", true);
+							count = RequestInput.yO("odata:return_count", true);
 						}
 
 						if (!Helpers.X(count))
@@ -431,7 +431,7 @@ namespace Twitter.Connector
 
 		private string GetCallback()
 		{
-			string callback = ApiClient.yO("odata:callback", true);
+			string callback = RequestInput.yO("odata:callback", true);
 			if (Helpers.X(callback))
 			{
 				return callback;

@@ -19,7 +19,7 @@ namespace Twitter.Connector {
         public MetadataDataAccess(IDataConnection t) : base(t, null) {
             if (t is ConnectionInfo) {
                 this.connection = (ConnectionInfo) t;
-                this.dataTypeExtension = this.connection.oI();
+                this.dataTypeExtension = this.connection.DataTypeExtension();
             }
         }
 
@@ -89,7 +89,7 @@ namespace Twitter.Connector {
 
 
         public IQueryEvaluationResult CanExecute(SQLQuery query) {
-            IQueryEvaluationResult ret = new FC(query);
+            IQueryEvaluationResult ret = new MetadataEvaluationResult(query);
 
             return ret;
         }
@@ -101,7 +101,7 @@ namespace Twitter.Connector {
         }
 
         public override DbOption GetDbOption() {
-            DbOption ret = this.connection.oh();
+            DbOption ret = this.connection.Options();
 
             return ret;
         }
@@ -173,7 +173,7 @@ namespace Twitter.Connector {
             // Any statement other than SELECT is rejected with status 400 before anything is
             // bound.
             if (parser.GetSelect() == null) {
-                throw hC.B(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter2.V("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             SqlQueryStatement stmt = parser.GetSelect();
@@ -189,16 +189,16 @@ namespace Twitter.Connector {
                     formatters.V(stmt.GetTableName().ToLower(), new ColumnSource(cols));
                 }
 
-                Tm binder = new Tm(this.connection);
-                binder.f(parser, formatters);
+                MetadataColumnResolver binder = new MetadataColumnResolver(this.connection);
+                binder.Bind(parser, formatters);
 
-                Fu visitor = new Fu(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
+                MetadataColumnValidator visitor = new MetadataColumnValidator(connection, binder, t.GetCatalog(), t.GetSchema(), t.GetName(), formatters);
                 stmt.Accept(visitor);
             }
-            // When oo.G accepts the mask, an empty result shaped by the statement is returned
+            // When ExecutionModes.IsSchemaOnly accepts the mask, an empty result shaped by the statement is returned
             // before any criteria values are read or rows are built.
-            if (oo.G(resultMask)) {
-                return new VS(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
+            if (ExecutionModes.IsSchemaOnly(resultMask)) {
+                return new MetadataResultSet(new IResultSink<ExecutionContext2>(), stmt, this.connection, null);
             }
 
             string colname = null;
@@ -388,7 +388,7 @@ namespace Twitter.Connector {
 
             // A null row set is replaced by an empty sink, so callers always receive a result
             // object.
-            return new VS(
+            return new MetadataResultSet(
                 (rows != null) ? rows : new IResultSink<ExecutionContext2>(),
                 stmt, this.connection, null);
         }
@@ -402,7 +402,7 @@ namespace Twitter.Connector {
             try {
                 // A backend failure is wrapped in a ConnectorException with the original exception
                 // kept as the cause.
-                catalogs = this.connection.G();
+                catalogs = this.connection.Catalogs();
             } catch (Exception e) {
                 throw new ConnectorException("GetSchemas", StringHelper.KL(e), e);
             }
@@ -410,7 +410,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (catalogs != null) {
                 foreach (CatalogInfo info in catalogs) {
-                    ExecutionContext2 col = yh.o();
+                    ExecutionContext2 col = MetadataRows.NewRow();
                     col.eP("CatalogName", info.GetCatalogName());
                     if (customizedCols != null) {
                         foreach (CustomColumnMapping map in customizedCols) {
@@ -426,7 +426,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetSchemaRows(string catalog) {
             SchemaInfo[] schemas = null;
             try {
-                schemas = this.connection.B(catalog);
+                schemas = this.connection.Schemas(catalog);
             } catch (Exception e) {
                 throw new ConnectorException("GetCatalogs", StringHelper.KL(e), e);
             }
@@ -434,7 +434,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (schemas != null) {
                 foreach (SchemaInfo info in schemas) {
-                    ExecutionContext2 col = yh.o();
+                    ExecutionContext2 col = MetadataRows.NewRow();
                     col.eP("CatalogName", info.GetCatalogName());
                     col.eP("SchemaName", info.GetSchemaName());
                     ret.Add(col);
@@ -455,17 +455,17 @@ namespace Twitter.Connector {
         /// option settings.
         /// </summary>
         private IResultSink<ExecutionContext2> GetTableRows(string catalog, string scname, string tbname, string[] tableTypes, IResultSink<CustomColumnMapping> customizedCols) {
-            var filter = new oq();
-            filter.J = this.connection.bO(DbOptions.ExpandCatalogSchemas, true);
-            filter.g = false;
-            filter.R = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
+            var filter = new TableListOptions();
+            filter.ExpandCatalogSchemas = this.connection.OptionAsBoolean(DbOptions.ExpandCatalogSchemas, true);
+            filter.IncludeHidden = false;
+            filter.SortTables = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
 
-            yy tables = null;
+            TableList tables = null;
             try {
                 if (TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(DbOptions.CustomizedTableTypes, null) != null) {
-                    tables = this.connection.w(catalog, scname, tbname, tableTypes, filter);
+                    tables = this.connection.TablesOfCustomTypes(catalog, scname, tbname, tableTypes, filter);
                 } else {
-                    tables = this.connection.O(catalog, scname, tbname, tableTypes, filter);
+                    tables = this.connection.Tables(catalog, scname, tbname, tableTypes, filter);
                 }
             } catch (Exception e) {
                 throw new ConnectorException(VI.BVr("", 22268), StringHelper.KL(e), e);
@@ -474,16 +474,16 @@ namespace Twitter.Connector {
             // A pattern is applied as a post-filter only when it is non-null and Us returns true
             // for it. The same test is used by every row builder below.
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                tables.J(5, this.schemaNamePattern, "SchemaName");
+                tables.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                tables.J(5, this.tableNamePattern, "TableName");
+                tables.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < tables.i(); i++) {
-                ExecutionContext2 col = yh.o();
-                var info = tables.a(i);
+            for (int i = 0; i < tables.Count(); i++) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                var info = tables.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
                 col.eP("TableName", info.GetTableName());
@@ -504,16 +504,16 @@ namespace Twitter.Connector {
         /// It gives an empty set when there is no write history.
         /// </summary>
         private IResultSink<ExecutionContext2> GetIdentityRows() {
-            wP history = this.connection.RR();
+            LastWrite history = this.connection.GetLastWrite();
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             if (history != null) {
                 // Only the first key column of the written table is used as the Id source. When
                 // none is found, the row's own "Id" value is used.
-                string key = GetPrimaryKeyColumnName(history.N(), this.connection);
-                IResultSink<ExecutionContext2> rows = history.p();
-                string batch = history.a();
-                SqlParser parser = history.J();
+                string key = GetPrimaryKeyColumnName(history.Table(), this.connection);
+                IResultSink<ExecutionContext2> rows = history.Rows();
+                string batch = history.BatchId();
+                SqlParser parser = history.Statement();
 
                 // Statement types other than insert, update, delete and upsert, or a missing
                 // parser, are reported as UNKNOWN.
@@ -532,7 +532,7 @@ namespace Twitter.Connector {
 
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
-                        ExecutionContext2 col = yh.o();
+                        ExecutionContext2 col = MetadataRows.NewRow();
                         col.eP("Id", row.LL(StringHelper.Ry(key) ? "Id" : key));
                         col.eP("Batch", batch);
                         col.eP("Operation", operation);
@@ -553,11 +553,11 @@ namespace Twitter.Connector {
                     // When the history holds no rows, the outcome is read from the LastResultInfo
                     // result. If that cannot be opened or its metadata read, an empty set is
                     // returned instead of an error.
-                    aI stmt = this.connection.N();
+                    MetadataQueryRunner stmt = this.connection.QueryRunner();
                     IResultSet reader;
                     ColumnSource meta;
                     try {
-                        reader = stmt.r("LastResultInfo");
+                        reader = stmt.ReadTable("LastResultInfo");
                         meta = new ColumnSource(reader.GetMetadata());
                     } catch (Exception e) {
                         return ret;
@@ -569,7 +569,7 @@ namespace Twitter.Connector {
                         // -1 marks a missing key column, and in that case no Id is written.
                         int id = StringHelper.Ry(key) ? -1 : meta.q(key, null);
                         while (reader.Next()) {
-                            ExecutionContext2 col = yh.o();
+                            ExecutionContext2 col = MetadataRows.NewRow();
                             if (id > -1) {
                                 col.eP("Id", (string)reader.GetValue(id, 16));
                             }
@@ -601,20 +601,20 @@ namespace Twitter.Connector {
         /// Lists indexes. Boolean, type and ordinal values are written as their string form.
         /// </summary>
         private IResultSink<ExecutionContext2> GetIndexRows(string catalog, string scname, string tbname) {
-            Pq indexes = null;
-            indexes = this.connection.w(catalog, scname, tbname);
+            IndexList indexes = null;
+            indexes = this.connection.Indexes(catalog, scname, tbname);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                indexes.J(5, this.schemaNamePattern, "SchemaName");
+                indexes.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                indexes.J(5, this.tableNamePattern, "TableName");
+                indexes.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < indexes.i(); i++) {
-                ExecutionContext2 col = yh.o();
-                EvdeFen.Sql.IndexInfo index = indexes.l(i);
+            for (int i = 0; i < indexes.Count(); i++) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                EvdeFen.Sql.IndexInfo index = indexes.Get(i);
                 col.eP("CatalogName", index.GetCatalogName());
                 col.eP("SchemaName", index.GetSchemaName());
                 col.eP("TableName", index.GetTableName());
@@ -636,20 +636,20 @@ namespace Twitter.Connector {
         /// VIEW.
         /// </summary>
         private IResultSink<ExecutionContext2> GetViewRows(string catalog, string scname, string tbname, IResultSink<CustomColumnMapping> customizedCols) {
-            yy views = null;
-            views = this.connection.T(catalog, scname, tbname); 
+            TableList views = null;
+            views = this.connection.Views(catalog, scname, tbname); 
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                views.J(5, this.schemaNamePattern, "SchemaName");
+                views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                views.J(5, this.tableNamePattern, "TableName");
+                views.Filter(5, this.tableNamePattern, "TableName");
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < views.i(); i++) {
-                ExecutionContext2 col = yh.o();
-                TableInfo info = views.a(i);
+            for (int i = 0; i < views.Count(); i++) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                TableInfo info = views.Get(i);
                 col.eP("CatalogName", info.GetCatalogName());
                 col.eP("SchemaName", info.GetSchemaName());
                 col.eP("TableName", info.GetTableName());
@@ -672,25 +672,25 @@ namespace Twitter.Connector {
         /// columns, then custom view columns.
         /// </summary>
         private IResultSink<ExecutionContext2> GetTablesViewsRows(string catalog, string scname, string tbname) {
-            yy views = null;
-            views = this.connection.M(catalog, scname, tbname, false);
+            TableList views = null;
+            views = this.connection.TablesAndViews(catalog, scname, tbname, false);
 
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                views.J(5, this.schemaNamePattern, "SchemaName");
+                views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
-                views.J(5, this.tableNamePattern, "TableName");
+                views.Filter(5, this.tableNamePattern, "TableName");
             }
 
             // Sorting is controlled by the connection's SortTables option, which defaults to true.
-            if (this.connection.bO(DbOptions.SortTables, true)) {
-                views.U();
+            if (this.connection.OptionAsBoolean(DbOptions.SortTables, true)) {
+                views.Sort();
             }
 
             var ret = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < views.i(); i++) {
+            for (int i = 0; i < views.Count(); i++) {
                 var col = new ItemList(tablesViewsColumnIndex.M());
-                var info = views.a(i);
+                var info = views.Get(i);
                 col.Add(info.GetCatalogName());
                 col.Add(info.GetSchemaName());
                 col.Add(info.GetTableName());
@@ -716,7 +716,7 @@ namespace Twitter.Connector {
                     }
                 }
 
-                RecordAdapter row = new RecordAdapter(new Item("", new xVC(false, tablesViewsColumnIndex, col, null)), true);
+                RecordAdapter row = new RecordAdapter(new Item("", new PositionalRow(false, tablesViewsColumnIndex, col, null)), true);
                 ret.Add(row);
             }
             return ret;
@@ -766,25 +766,25 @@ namespace Twitter.Connector {
             ColumnSource cols = new ColumnSource();
             if (keyType >= 2) {
                 try {
-                    cols = this.connection.f(catalog, scname, tbname);
+                    cols = this.connection.TableColumns(catalog, scname, tbname);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
             } else {
-                oT description = new oT();
-                description.U = true;
-                description.B = false;
-                description.C = true;
+                ColumnListOptions description = new ColumnListOptions();
+                description.ResolvedTypes = true;
+                description.IncludeHidden = false;
+                description.PseudoColumns = true;
                 // ShowAPICallColumn adds an extra column to the description. It is off unless the
                 // connection enables it.
                 if (this.connection.bx("ShowAPICallColumn", false)) {
-                    description.m = true;
+                    description.ApiCallColumn = true;
                 }
                 try {
-                    ColumnInfo[] columnInfos = this.connection.V(catalog, scname, tbname, description);
+                    ColumnInfo[] columnInfos = this.connection.Columns(catalog, scname, tbname, description);
                     cols = new ColumnSource(columnInfos);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
             }
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -800,11 +800,11 @@ namespace Twitter.Connector {
             // The PseudoColumns connection property lists, per table, which pseudo columns appear
             // in ordinary listings.
             var pseudoStr = this.connection.GetConnectionProperty("PseudoColumns");
-            var pseudoColumns = Fj.w(pseudoStr, tbname);
+            var pseudoColumns = ColumnFactory.PseudoColumnPairs(pseudoStr, tbname);
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             for (int index = 0; index < cols.i(); index++) {
-                ExecutionContext2 col = yh.o();
+                ExecutionContext2 col = MetadataRows.NewRow();
                 ColumnInfo col2 = cols.N(index);
 
                 // filter check, columns
@@ -816,7 +816,7 @@ namespace Twitter.Connector {
                         continue;
                     }
                 } else {
-                    if (isPsuedoColumn && !Fj.T(pseudoColumns, col2.GetColumnName())) {
+                    if (isPsuedoColumn && !ColumnFactory.IsPseudoColumn(pseudoColumns, col2.GetColumnName())) {
                         continue;
                     }
                 }
@@ -841,7 +841,7 @@ namespace Twitter.Connector {
                 // The data type extension's name wins. The generic type name is only used when the
                 // extension is absent or returns nothing.
                 if (StringHelper.Ry(datatypename)) {
-                    datatypename = IC.V(datatype);
+                    datatypename = DataTypeNames.Of(datatype);
                 }
                 col.eP("DataTypeName", datatypename);
                 // Length, NumericScale and NumericPrecision are omitted when the source reports
@@ -913,7 +913,7 @@ namespace Twitter.Connector {
         /// gives an empty set.
         /// </summary>
         private IResultSink<ExecutionContext2> GetPrimaryKeyRows(string catalog, string scname, string tbname) {
-            ColumnSource cols = this.connection.f(catalog, scname, tbname);
+            ColumnSource cols = this.connection.TableColumns(catalog, scname, tbname);
             ColumnSource pkcols = new ColumnSource();
             var colDescs = cols.r();
             for (int i = 0; i < colDescs.Length; i++) {
@@ -933,7 +933,7 @@ namespace Twitter.Connector {
         private static IResultSink<ExecutionContext2> BuildPrimaryKeyRows(ColumnInfo[] pkcols) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (var col in pkcols) {
-                ExecutionContext2 row = yh.o();
+                ExecutionContext2 row = MetadataRows.NewRow();
                 row.eP("CatalogName", col.GetCatalogName());
                 row.eP("SchemaName", col.GetSchemaName());
                 row.eP("TableName", col.GetTableName());
@@ -961,16 +961,16 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = null;
             if (keyType == 6) {
                 try {
-                    columns = this.connection.C(catalog, scname, tbname, 2);
+                    columns = this.connection.ForeignKeys(catalog, scname, tbname, 2);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_EXPORT");
             } else {
                 try {
-                    columns = this.connection.C(catalog, scname, tbname, 1);
+                    columns = this.connection.ForeignKeys(catalog, scname, tbname, 1);
                 } catch (Exception e) {
-                    this.connection.bQ(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_IMPORT");
             }
@@ -984,7 +984,7 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> BuildForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] columns, string fktype) {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (EvdeFen.Sql.ForeignKeyInfo col in columns) {
-                ExecutionContext2 row = yh.o();
+                ExecutionContext2 row = MetadataRows.NewRow();
 
                 row.eP("CatalogName", col.GetFkCatalogName());
                 row.eP("SchemaName", col.GetFkSchemaName());
@@ -1016,20 +1016,20 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureRows(string catalog, string scname, string spname, string ptype) {
             IResultSink<ExecutionContext2> rows = null;
-            yq procs = this.connection.o(catalog, scname, spname, false);
+            ProcedureList procs = this.connection.Procedures(catalog, scname, spname, false);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                procs.J(5, this.schemaNamePattern, "SchemaName");
+                procs.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
-                procs.J(5, this.procedureNamePattern, "ProcedureName");
+                procs.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
             if (!StringHelper.Ry(ptype)) {
-                procs.J(5, ptype, "ProcedureType");
+                procs.Filter(5, ptype, "ProcedureType");
             }
             rows = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < procs.i(); i++) {
-                ExecutionContext2 col = yh.o();
-                EvdeFen.Sql.SpInfo row = procs.a(i);
+            for (int i = 0; i < procs.Count(); i++) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                EvdeFen.Sql.SpInfo row = procs.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
                 col.eP("ProcedureName", row.GetProcedureName());
@@ -1045,23 +1045,23 @@ namespace Twitter.Connector {
         /// filters on the parameter name.
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureParameterRows(string catalog, string scname, string spname, string pname) {
-            yT aprams = this.connection.r(catalog, scname, spname);
+            ProcedureParameterList aprams = this.connection.ProcedureParameters(catalog, scname, spname);
             if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
-                aprams.J(5, this.schemaNamePattern, "SchemaName");
+                aprams.Filter(5, this.schemaNamePattern, "SchemaName");
             }
             if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
-                aprams.J(5, this.procedureNamePattern, "ProcedureName");
+                aprams.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
             if (StringHelper.Us(this.columnNamePattern, null) && this.columnNamePattern != null) {
-                aprams.J(5, this.columnNamePattern, "ColumnName");
+                aprams.Filter(5, this.columnNamePattern, "ColumnName");
             }
             if (!StringHelper.Ry(pname)) {
-                aprams.J(5, pname, "ColumnName");
+                aprams.Filter(5, pname, "ColumnName");
             }
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
-            for (int i = 0; i < aprams.i(); i++) {
-                ExecutionContext2 col = yh.o();
-                EvdeFen.Sql.SpParameterInfo row = aprams.Y(i);
+            for (int i = 0; i < aprams.Count(); i++) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                EvdeFen.Sql.SpParameterInfo row = aprams.Get(i);
                 col.eP("CatalogName", row.GetCatalogName());
                 col.eP("SchemaName", row.GetSchemaName());
                 col.eP("ProcedureName", row.GetProcedureName());
@@ -1084,12 +1084,12 @@ namespace Twitter.Connector {
         }
 
         /// <summary>
-        /// Builds one row for each task returned by mV.B for the given connection id and task id.
+        /// Builds one row for each task returned by QueryStatsRegistry.B for the given connection id and task id.
         /// </summary>
         private IResultSink<ExecutionContext2> GetQueryStatsRows(string connectionId, string id) {
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
 
-            mm[] tasks = mV.B(connectionId, id);
+            QueryStatsEntry[] tasks = QueryStatsRegistry.Find(connectionId, id);
 
             foreach (var task in tasks) {
                 rows.Add(BuildQueryStatsRow(task));
@@ -1102,14 +1102,14 @@ namespace Twitter.Connector {
         /// StartTime is written as "yyyy-MM-dd HH:mm:ss", for example "2020-01-31 13:05:09". It is
         /// null when no start time is set.
         /// </summary>
-        private static ExecutionContext2 BuildQueryStatsRow(mm task) {
-            ExecutionContext2 col = yh.o();
-            col.eP("Id", task.t);
-            col.eP("ConnectionId", task.b);
-            col.eP("Sql", task.P);
-            col.eP("IsRunning", task.e ? "true" : "false");
-            col.eP("StartTime", (task.W == null) ? null : task.W.Ax("yyyy-MM-dd HH:mm:ss"));
-            col.eP("AffectedRows", "" + task.U);
+        private static ExecutionContext2 BuildQueryStatsRow(QueryStatsEntry task) {
+            ExecutionContext2 col = MetadataRows.NewRow();
+            col.eP("Id", task.Id);
+            col.eP("ConnectionId", task.ConnectionId);
+            col.eP("Sql", task.Sql);
+            col.eP("IsRunning", task.Running ? "true" : "false");
+            col.eP("StartTime", (task.StartTime == null) ? null : task.StartTime.Ax("yyyy-MM-dd HH:mm:ss"));
+            col.eP("AffectedRows", "" + task.RowsAffected);
             return col;
         }
 
@@ -1126,30 +1126,30 @@ namespace Twitter.Connector {
                 parsed = parser.GetReplicate();
             }
 
-            mS task = mS.U(this.connection, this.connection.rh());
-            task.r(parsed);
+            ReplicationStatus task = ReplicationStatus.Open(this.connection, this.connection.ReplicationCache());
+            task.Select(parsed);
 
-            while (task.B()) {
-                ExecutionContext2 col = yh.o();
-                col.eP("ReplicateId", task.q());
-                col.eP("Query", task.N());
-                col.eP("Source", task.U());
-                col.eP("Destination", task.i());
-                col.eP("Other", task.a());
-                if (task.w() != null) {
+            while (task.Next()) {
+                ExecutionContext2 col = MetadataRows.NewRow();
+                col.eP("ReplicateId", task.ReplicateId());
+                col.eP("Query", task.Query());
+                col.eP("Source", task.Source());
+                col.eP("Destination", task.Destination());
+                col.eP("Other", task.Other());
+                if (task.LastModTime() != null) {
                     // Timestamps use "yyyy-MM-dd'T'HH:mm:ssZ". Cells whose source value is null
                     // are left unset.
-                    col.eP("LastModTime", task.w().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.eP("LastModTime", task.LastModTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
-                if (task.Y() != null) {
-                    col.eP("LastRunTime", task.Y().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                if (task.LastRunTime() != null) {
+                    col.eP("LastRunTime", task.LastRunTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
-                col.eP("AffectedRows", "" + task.d());
-                if (task.K() != null) {
-                    col.eP("Info", task.K());
+                col.eP("AffectedRows", "" + task.AffectedRows());
+                if (task.Info() != null) {
+                    col.eP("Info", task.Info());
                 }
-                if (task.V() != null) {
-                    col.eP("Status", task.V());
+                if (task.Status() != null) {
+                    col.eP("Status", task.Status());
                 }
                 rows.Add(col);
             }
@@ -1168,11 +1168,11 @@ namespace Twitter.Connector {
                     sysCatalogsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysCatalogsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysCatalogsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_catalogs", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                     EnsureCustomCatalogs();
                     if (customCatalogs != null) {
                         foreach (CustomColumnMapping map in customCatalogs) {
-                            sysCatalogsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysCatalogsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_catalogs", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1188,8 +1188,8 @@ namespace Twitter.Connector {
                     sysSchemasColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSchemasColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSchemasColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_schemas", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSchemasColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_schemas", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1203,19 +1203,19 @@ namespace Twitter.Connector {
                     sysTablesViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     var count = 0;
 
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     // Merges the custom table and view columns, deduplicated by output name. The
                     // result is appended after the six fixed columns.
                     customTablesViews = GetTablesViewsCustomColumns();
                     if (customTablesViews != null) {
                         foreach (CustomColumnMapping map in customTablesViews) {
-                            sysTablesViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tablesviews", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
 
@@ -1239,16 +1239,16 @@ namespace Twitter.Connector {
                     sysTablesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", "Description", "512", count++, "string", false, true, "true", "", "", "", false, null, false));
 
                     EnsureCustomTables();
                     if (customTables != null) {
                         foreach (CustomColumnMapping map in customTables) {
-                            sysTablesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysTablesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_tables", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1264,17 +1264,17 @@ namespace Twitter.Connector {
                     sysViewsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "TableType", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", "IsUpdateable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
                     EnsureCustomViews();
                     if (customViews != null) {
                         foreach (CustomColumnMapping map in customViews) {
-                            sysViewsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                            sysViewsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_views", map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                         }
                     }
                 }
@@ -1290,16 +1290,16 @@ namespace Twitter.Connector {
                     sysInformationColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysInformationColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Product", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Version", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Datasource", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "NodeId", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "HelpURL", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "License", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Location", "4096", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "Environment", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "DataSyncVersion", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysInformationColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_information", "DataSyncCategory", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1338,34 +1338,34 @@ namespace Twitter.Connector {
         private static void AddColumnMetadata(IResultSink<EvdeFen.Sql.ColumnInfo> cols, string catalog, string schema, string tablename, IResultSink<CustomColumnMapping> customizedCols) {
             int count = 0;
 
-            cols.Add(Fj.L(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-            cols.Add(Fj.L(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "NumericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Description", "1024", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsAutoIncrement", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsGeneratedColumn", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsReadOnly", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsHidden", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+            cols.Add(ColumnFactory.Column(catalog, schema, tablename, "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
 
             var customizedMetadata = new ItemBag();
             // IsPseudoColumn carries extra info marking it as a pseudo column itself. For that
-            // reason it is built with Fj.t rather than Fj.L.
+            // reason it is built with ColumnFactory.ColumnWithExtraInfo rather than ColumnFactory.Column.
             customizedMetadata.E("IsPseudoColumn", "true");
-            cols.Add(Fj.t(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
+            cols.Add(ColumnFactory.ColumnWithExtraInfo(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
 
             if (customizedCols != null) {
                 foreach (CustomColumnMapping map in customizedCols) {
-                    cols.Add(Fj.L(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    cols.Add(ColumnFactory.Column(catalog, schema, tablename, map.OutputName, "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
         }
@@ -1376,10 +1376,10 @@ namespace Twitter.Connector {
                     sysIdentityColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIdentityColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Id", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Batch", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Operation", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIdentityColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_identity", "Message", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1393,16 +1393,16 @@ namespace Twitter.Connector {
                     sysIndexesColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysIndexesColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IndexName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "ColumnName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IsUnique", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "IsPrimary", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "Type", "12", count++, "short", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "SortOrder", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysIndexesColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_indexes", "Ordinal_Position", "12", count++, "short", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1416,11 +1416,11 @@ namespace Twitter.Connector {
                     sysProceduresColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProceduresColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "ProcedureName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProceduresColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedures", "ProcedureType", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1434,21 +1434,21 @@ namespace Twitter.Connector {
                     sysProcedureParametersColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysProcedureParametersColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "ProcedureName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Direction", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "DataType", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "DataTypeName", "32", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "NumericPrecision", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Length", "12", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "NumbericScale", "5", count++, "int", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsNullable", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsRequired", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "IsArray", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Description", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysProcedureParametersColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_procedureparameters", "Ordinal", "12", count++, "int", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1462,18 +1462,18 @@ namespace Twitter.Connector {
                     sysKeyColumnsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysKeyColumnsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysKeyColumnsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1489,18 +1489,18 @@ namespace Twitter.Connector {
 
                     // The foreign key layout declares its columns under the sys_keycolumns table
                     // name, and its columns match that layout.
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysForeignKeysColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "CatalogName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "SchemaName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "TableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "IsForeignKey", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "PrimaryKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ForeignKeyName", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedCatalogName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedSchemaName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedTableName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysForeignKeysColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_keycolumns", "ReferencedColumnName", "512", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1514,16 +1514,16 @@ namespace Twitter.Connector {
                     sysConnectionPropsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysConnectionPropsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "ShortDescription", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Type", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Values", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Default", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Category", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Required", "3", count++, "boolean", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "Value", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "IsSessionProperty", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysConnectionPropsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_connection_props", "IsSensitive", "255", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1537,8 +1537,8 @@ namespace Twitter.Connector {
                     sysSqlInfoColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSqlInfoColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSqlInfoColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_sqlinfo", "NAME", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSqlInfoColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_sqlinfo", "VALUE", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1552,12 +1552,12 @@ namespace Twitter.Connector {
                     sysQueryStatsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
-                    sysQueryStatsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "Id", "255", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "ConnectionId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "Sql", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "StartTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "IsRunning", "3", count++, "boolean", false, false, null, "", "", "", false, null, false));
+                    sysQueryStatsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_querystats", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1571,16 +1571,16 @@ namespace Twitter.Connector {
                     sysSyncStatusColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
-                    sysSyncStatusColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "ReplicateId", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Source", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Destination", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Query", "4000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "LastModTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "LastRunTime", "255", count++, "timestamp", false, true, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Status", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Info", "255", count++, "string", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "AffectedRows", "255", count++, "long", false, false, null, "", "", "", false, null, false));
+                    sysSyncStatusColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_syncstatus", "Other", "4000", count++, "string", true, true, null, "", "", "", false, null, false));
                 }
             }
 
@@ -1594,8 +1594,8 @@ namespace Twitter.Connector {
                     sysOptionsColumns = new IResultSink<EvdeFen.Sql.ColumnInfo>();
                     int count = 0;
 
-                    sysOptionsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
-                    sysOptionsColumns.Add(Fj.L("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_options", "Name", "255", count++, "string", false, true, null, "", "", "", false, null, false));
+                    sysOptionsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
             ColumnSource ret = new ColumnSource(sysOptionsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1698,7 +1698,7 @@ namespace Twitter.Connector {
                 }
                 bool matches = false;
                 if (StringHelper2.V(op, "LIKE")) {
-                    matches = Ca.Y(cell, StringHelper.RS(value));
+                    matches = LikePattern.Matches(cell, StringHelper.RS(value));
                 } else if (op.Equals("=")) {
                     matches = StringHelper2.V(cell, value);
                 }
@@ -1745,7 +1745,7 @@ namespace Twitter.Connector {
 
         private IResultSink<ExecutionContext2> GetInformationRows() {
             var rows = new IResultSink<ExecutionContext2>();
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("Product", ProviderInfo.GetConnectionValue("Product"));
             row.eP("Version", ProviderInfo.GetConnectionValue("Version"));
             row.eP("Datasource", ProviderInfo.GetConnectionValue("Datasource"));
@@ -1771,8 +1771,8 @@ namespace Twitter.Connector {
             }
             rows.Add(CreateSqlInfoRow("AGGREGATE_FUNCTIONS", aggregates));
             rows.Add(CreateSqlInfoRow("COUNT", this.SupportsCapability("count") ? "YES" : "NO"));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.connection.bk(DbOptions.IdentifierOpenQuote, "[")));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.connection.bk(DbOptions.IdentifierCloseQuote, "]")));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.connection.OptionAsString(DbOptions.IdentifierOpenQuote, "[")));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.connection.OptionAsString(DbOptions.IdentifierCloseQuote, "]")));
 
             var operators = new TextBuilder();
             if (GetOperators() != null) {
@@ -1819,28 +1819,28 @@ namespace Twitter.Connector {
             bool supportsSubqueries = this.SupportsCapability("subqueries") || this.SupportsCapability("subqueriesfull");
             rows.Add(CreateSqlInfoRow("SUBQUERIES", supportsSubqueries ? subqueries : "NO"));
 
-            rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.connection.DF(DbOptions.StringFunctions))));
-            rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.connection.DF(DbOptions.NumericFunctions))));
-            rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.connection.DF(DbOptions.TimeDateFunctions))));
-            rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", this.connection.bk(DbOptions.ReplicationSkipTables, null)));
-            rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.connection.bk(DbOptions.ReplicationTimeCheckColumns, null)));
-            rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", this.connection.bk(DbOptions.IdentifierPattern, null)));
-            rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", this.connection.bO(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.connection.OptionAsList(DbOptions.StringFunctions))));
+            rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.connection.OptionAsList(DbOptions.NumericFunctions))));
+            rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.connection.OptionAsList(DbOptions.TimeDateFunctions))));
+            rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", this.connection.OptionAsString(DbOptions.ReplicationSkipTables, null)));
+            rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.connection.OptionAsString(DbOptions.ReplicationTimeCheckColumns, null)));
+            rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", this.connection.OptionAsString(DbOptions.IdentifierPattern, null)));
+            rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", this.connection.OptionAsBoolean(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
 
-            object dialect = this.connection.DH(DbOptions.Dialect);
+            object dialect = this.connection.OptionAsObject(DbOptions.Dialect);
             // Only a dialect configured as a plain string is reported. A Dialect object gets no
             // row.
             if (dialect != null && !(dialect is Dialect)) {
                 rows.Add(CreateSqlInfoRow("DIALECT", (string)dialect));
             }
 
-            rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", this.connection.bk(DbOptions.KeyProperties, null)));
-            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.connection.bO(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
-            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.connection.bO(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", this.connection.OptionAsString(DbOptions.KeyProperties, null)));
+            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.connection.OptionAsBoolean(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
+            rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.connection.OptionAsBoolean(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
             rows.Add(CreateSqlInfoRow("DataSyncVersion".ToUpper(), ProviderInfo.GetConnectionValue("DataSyncVersion")));
             rows.Add(CreateSqlInfoRow("DataSyncCategory".ToUpper(), ProviderInfo.GetConnectionValue("DataSyncCategory")));
             rows.Add(CreateSqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(conn) ? "true" : "false"));
-            bool supportsBatch = this.connection.Ds("bulkinsert") || this.connection.Ds("bulkupdate") || this.connection.Ds("bulkdelete");
+            bool supportsBatch = this.connection.SupportsFeature("bulkinsert") || this.connection.SupportsFeature("bulkupdate") || this.connection.SupportsFeature("bulkdelete");
             rows.Add(CreateSqlInfoRow("SUPPORTS_BATCH_OPERATIONS", supportsBatch ? "YES" : "NO"));
             rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
             rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.connection.GetDbOption(DbOptions.PreferredCacheOptions)));
@@ -1887,7 +1887,7 @@ namespace Twitter.Connector {
         /// </summary>
         private static bool SupportsEnhancedSql(ConnectionInfo conn) {
             bool ret = false;
-            IDataAccess access = conn.Rc();
+            IDataAccess access = conn.CreateDataAccess();
             while (access != null) {
                 if (access is ExpressionDataAccess) {
                     ret = true;
@@ -1949,21 +1949,21 @@ namespace Twitter.Connector {
         }
 
         private static ExecutionContext2 CreateSqlInfoRow(string name, string value) {
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("NAME", name);
             row.eP("VALUE", value);
             return row;
         }
 
         private static ExecutionContext2 CreateOptionRow(string name, string value) {
-            ExecutionContext2 row = yh.o();
+            ExecutionContext2 row = MetadataRows.NewRow();
             row.eP("Name", name);
             row.eP("Value", value);
             return row;
         }
 
         private bool SupportsCapability(string opt) {
-            bool ret = this.connection.Ds(opt);
+            bool ret = this.connection.SupportsFeature(opt);
             return ret;
         }
 
@@ -2036,10 +2036,10 @@ namespace Twitter.Connector {
 
             var values = new string[expressions.Length];
             for (int j = 0; j < expressions.Length; j++) {
-                if (lr.B(expressions[j])) {
+                if (ParameterExpressions.IsParameter(expressions[j])) {
                     QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
                     if (queryParameter == null) {
-                        throw hC.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expressions[j]).GetParameterName() }));
                     }
                     values[j] = queryParameter.GetValueAsString();
                     continue;
@@ -2094,10 +2094,10 @@ namespace Twitter.Connector {
                 return null;
             }
 
-            if (lr.B(expr)) {
+            if (ParameterExpressions.IsParameter(expr)) {
                 QueryParameter queryParameter = ColumnResolver.M(parameters, ((SqlValueExpression)expr).GetParameterName());
                 if (queryParameter == null) {
-                    throw hC.B(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter2.V("Parameter {0} was not found in the parameter collection.", new object[] { ((SqlValueExpression)expr).GetParameterName() }));
                 }
                 return queryParameter.GetValueAsString();
             }

@@ -9,36 +9,36 @@ using EvdeFen.Sql;
 namespace Twitter.Connector
 {
     /// <summary>The metadata tables answer a whole query themselves: the result is complete.</summary>
-    internal sealed class FC : QueryEvaluationResult
+    internal sealed class MetadataEvaluationResult : QueryEvaluationResult
     {
-        public FC(SQLQuery query) : base(query) { }
+        public MetadataEvaluationResult(SQLQuery query) : base(query) { }
     }
 
-    /// <summary>The errors of the metadata tables: B makes one with its HTTP-like code.</summary>
-    internal static class hC
+    /// <summary>The errors of the metadata tables: Create makes one with its HTTP-like code.</summary>
+    internal static class MetadataErrors
     {
-        public static ConnectorException B(int code, string message)
+        public static ConnectorException Create(int code, string message)
         {
             return new ConnectorException(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
         }
     }
 
-    /// <summary>Execution modes of a query: G tells schema-only (CommandBehavior.SchemaOnly, 2).</summary>
-    internal static class oo
+    /// <summary>Execution modes of a query: IsSchemaOnly tells schema-only (CommandBehavior.SchemaOnly).</summary>
+    internal static class ExecutionModes
     {
-        public static bool G(int behavior) { return (behavior & 2) != 0; }
+        public static bool IsSchemaOnly(int behavior) { return (behavior & (int)System.Data.CommandBehavior.SchemaOnly) != 0; }
     }
 
-    /// <summary>Makes an empty row of a metadata table (o).</summary>
-    internal static class yh
+    /// <summary>Makes an empty row of a metadata table.</summary>
+    internal static class MetadataRows
     {
-        public static ExecutionContext2 o() { return new RecordAdapter(); }
+        public static ExecutionContext2 NewRow() { return new RecordAdapter(); }
     }
 
-    /// <summary>The type name of an engine data type, as schema scripts write it (V).</summary>
-    internal static class IC
+    /// <summary>The type name of an engine data type, as schema scripts write it.</summary>
+    internal static class DataTypeNames
     {
-        public static string V(int dataType)
+        public static string Of(int dataType)
         {
             switch (dataType)
             {
@@ -57,10 +57,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case (Y).</summary>
-    internal static class Ca
+    /// <summary>Matches a value against a LIKE pattern ('%' any text, '_' one character, '\' escapes), without regard to case.</summary>
+    internal static class LikePattern
     {
-        public static bool Y(string value, string pattern)
+        public static bool Matches(string value, string pattern)
         {
             if (pattern == null || value == null)
                 return false;
@@ -77,10 +77,10 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Whether an expression is a parameter (@name) (B).</summary>
-    internal static class lr
+    /// <summary>Whether an expression is a parameter (@name).</summary>
+    internal static class ParameterExpressions
     {
-        public static bool B(SqlExpression expression)
+        public static bool IsParameter(SqlExpression expression)
         {
             SqlValueExpression value = expression as SqlValueExpression;
             return value != null && value.IsParameter();
@@ -97,15 +97,15 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The column factory of the metadata tables: L makes a column of a sys_ table (its place,
+    /// The column factory of the metadata tables: Column makes a column of a sys_ table (its place,
     /// size and type name, key, nullable, hidden, description, reference, default, read-only,
-    /// extra information, auto-increment), t the same with extra information from a bag; w reads
-    /// the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs that name a
-    /// table, T tells whether a column is among them.
+    /// extra information, auto-increment), ColumnWithExtraInfo the same with extra information from a bag;
+    /// PseudoColumnPairs reads the PseudoColumns setting ("Table=Column" pairs, '*' any) into the pairs
+    /// that name a table, IsPseudoColumn tells whether a column is among them.
     /// </summary>
-    internal static class Fj
+    internal static class ColumnFactory
     {
-        public static ColumnInfo L(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+        public static ColumnInfo Column(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
             SharePointProvider.RequestParameters extra, bool isAutoIncrement)
         {
@@ -113,7 +113,7 @@ namespace Twitter.Connector
                 false, false, StringHelper.PL(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
         }
 
-        public static ColumnInfo t(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+        public static ColumnInfo ColumnWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
             SharePointProvider.RequestParameters extra, bool isAutoIncrement, bool isDbGenerated, object source, ItemBag extraInfo)
         {
@@ -121,10 +121,10 @@ namespace Twitter.Connector
             if (extraInfo != null)
                 foreach (string key in extraInfo.Keys)
                     values.Add(key, extraInfo.q(key));
-            return L(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+            return Column(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
         }
 
-        public static IResultSink<string[]> w(string setting, string table)
+        public static IResultSink<string[]> PseudoColumnPairs(string setting, string table)
         {
             IResultSink<string[]> pairs = new IResultSink<string[]>();
             if (StringHelper.Ry(setting))
@@ -142,7 +142,7 @@ namespace Twitter.Connector
             return pairs;
         }
 
-        public static bool T(IResultSink<string[]> pairs, string column)
+        public static bool IsPseudoColumn(IResultSink<string[]> pairs, string column)
         {
             foreach (string[] pair in pairs)
                 if (pair[1] == "*" || StringHelper.PB(pair[1], column))
@@ -169,9 +169,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// A list of metadata items whose fields can be filtered: J keeps the items whose field
-    /// matches (match type 5: LIKE pattern; any other: equal without regard to case), i is the
-    /// count, U sorts by catalog, schema and name.
+    /// A list of metadata items whose fields can be filtered: Filter keeps the items whose field
+    /// matches (match type 5: LIKE pattern; any other: equal without regard to case), Count is the
+    /// count, Sort sorts by catalog, schema and name.
     /// </summary>
     internal abstract class MetadataList<T>
     {
@@ -184,14 +184,14 @@ namespace Twitter.Connector
 
         protected abstract string Field(T item, string field);
 
-        public void J(int matchType, string pattern, string field)
+        public void Filter(int matchType, string pattern, string field)
         {
-            items.RemoveAll(item => matchType == 5 ? !Ca.Y(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
+            items.RemoveAll(item => matchType == 5 ? !LikePattern.Matches(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
         }
 
-        public int i() { return items.Count; }
+        public int Count() { return items.Count; }
 
-        public void U()
+        public void Sort()
         {
             List<T> sorted = new List<T>(items);
             sorted.Sort((a, b) =>
@@ -205,11 +205,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Tables and views (a gives one).</summary>
-    internal sealed class yy : MetadataList<TableInfo>
+    /// <summary>Tables and views (Get gives one).</summary>
+    internal sealed class TableList : MetadataList<TableInfo>
     {
-        public yy(TableInfo[] tables) : base(tables) { }
-        public TableInfo a(int index) { return items[index]; }
+        public TableList(TableInfo[] tables) : base(tables) { }
+        public TableInfo Get(int index) { return items[index]; }
         internal void Add(TableInfo[] tables) { items.AddRange(tables ?? new TableInfo[0]); }
         internal void RemoveHidden() { items.RemoveAll(t => t.GetIsHidden()); }
 
@@ -225,11 +225,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Indexes (l gives one).</summary>
-    internal sealed class Pq : MetadataList<IndexInfo>
+    /// <summary>Indexes (Get gives one).</summary>
+    internal sealed class IndexList : MetadataList<IndexInfo>
     {
-        public Pq(IndexInfo[] indexes) : base(indexes) { }
-        public IndexInfo l(int index) { return items[index]; }
+        public IndexList(IndexInfo[] indexes) : base(indexes) { }
+        public IndexInfo Get(int index) { return items[index]; }
 
         protected override string Field(IndexInfo t, string field)
         {
@@ -243,11 +243,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Procedures (a gives one).</summary>
-    internal sealed class yq : MetadataList<SpInfo>
+    /// <summary>Procedures (Get gives one).</summary>
+    internal sealed class ProcedureList : MetadataList<SpInfo>
     {
-        public yq(SpInfo[] procedures) : base(procedures) { }
-        public SpInfo a(int index) { return items[index]; }
+        public ProcedureList(SpInfo[] procedures) : base(procedures) { }
+        public SpInfo Get(int index) { return items[index]; }
 
         protected override string Field(SpInfo t, string field)
         {
@@ -261,11 +261,11 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>Procedure parameters (Y gives one; ColumnName is the parameter's name).</summary>
-    internal sealed class yT : MetadataList<SpParameterInfo>
+    /// <summary>Procedure parameters (Get gives one; ColumnName is the parameter's name).</summary>
+    internal sealed class ProcedureParameterList : MetadataList<SpParameterInfo>
     {
-        public yT(SpParameterInfo[] parameters) : base(parameters) { }
-        public SpParameterInfo Y(int index) { return items[index]; }
+        public ProcedureParameterList(SpParameterInfo[] parameters) : base(parameters) { }
+        public SpParameterInfo Get(int index) { return items[index]; }
 
         protected override string Field(SpParameterInfo t, string field)
         {
@@ -279,33 +279,33 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>How tables are listed: expand catalogs and schemas (J), include hidden ones (g), sort (R).</summary>
-    internal sealed class oq
+    /// <summary>How tables are listed: expand catalogs and schemas, include hidden ones, sort.</summary>
+    internal sealed class TableListOptions
     {
-        public bool J;
-        public bool g;
-        public bool R;
+        public bool ExpandCatalogSchemas;
+        public bool IncludeHidden;
+        public bool SortTables;
     }
 
-    /// <summary>How columns are described: resolved types (U), hidden ones (B), pseudo columns (C), the API call column (m).</summary>
-    internal sealed class oT
+    /// <summary>How columns are described: resolved types, hidden ones, pseudo columns, the API call column.</summary>
+    internal sealed class ColumnListOptions
     {
-        public bool U;
-        public bool B;
-        public bool C;
-        public bool m;
+        public bool ResolvedTypes;
+        public bool IncludeHidden;
+        public bool PseudoColumns;
+        public bool ApiCallColumn;
     }
 
     /// <summary>
     /// A row of positional values (the values of ItemList) under the column names of a map
     /// (name to position).
     /// </summary>
-    internal sealed class xVC
+    internal sealed class PositionalRow
     {
         public readonly ItemBag Map;
         public readonly ItemList Values;
 
-        public xVC(bool ignoreCase, ItemBag map, ItemList values, object extra)
+        public PositionalRow(bool ignoreCase, ItemBag map, ItemList values, object extra)
         {
             Map = map;
             Values = values;
@@ -313,17 +313,17 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The last INSERT, UPDATE or DELETE of a connection: its table (N), the rows the service
-    /// gave back (p), its batch id (a) and its statement (J); sys_identity reads it.
+    /// The last INSERT, UPDATE or DELETE of a connection: its table, the rows the service
+    /// gave back, its batch id and its statement; sys_identity reads it.
     /// </summary>
-    internal sealed class wP
+    internal sealed class LastWrite
     {
         private readonly SqlTable table;
         private readonly IResultSink<ExecutionContext2> rows;
         private readonly string batch;
         private readonly SqlParser statement;
 
-        public wP(SqlTable table, IResultSink<ExecutionContext2> rows, string batch, SqlParser statement)
+        public LastWrite(SqlTable table, IResultSink<ExecutionContext2> rows, string batch, SqlParser statement)
         {
             this.table = table;
             this.rows = rows;
@@ -331,113 +331,114 @@ namespace Twitter.Connector
             this.statement = statement;
         }
 
-        public SqlTable N() { return table; }
-        public IResultSink<ExecutionContext2> p() { return rows; }
-        public string a() { return batch; }
-        public SqlParser J() { return statement; }
+        public SqlTable Table() { return table; }
+        public IResultSink<ExecutionContext2> Rows() { return rows; }
+        public string BatchId() { return batch; }
+        public SqlParser Statement() { return statement; }
     }
 
-    /// <summary>Runs a query for the metadata: r gives the result of reading a whole table.</summary>
-    internal sealed class aI
+    /// <summary>Runs a query for the metadata: ReadTable gives the result of reading a whole table.</summary>
+    internal sealed class MetadataQueryRunner
     {
         private readonly ConnectionInfo connection;
-        public aI(ConnectionInfo connection) { this.connection = connection; }
+        public MetadataQueryRunner(ConnectionInfo connection) { this.connection = connection; }
 
-        public IResultSet r(string table)
+        public IResultSet ReadTable(string table)
         {
-            return connection.Rc().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
+            return connection.CreateDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
         }
     }
 
     /// <summary>
-    /// One query a connection ran or runs (sys_querystats): its id (t), connection id (b), SQL
-    /// (P), whether it still runs (e), its start (W) and the rows it affected (U).
+    /// One query a connection ran or runs (sys_querystats): its id, connection id, SQL,
+    /// whether it still runs, its start and the rows it affected.
     /// </summary>
-    internal sealed class mm
+    internal sealed class QueryStatsEntry
     {
-        public string t;
-        public string b;
-        public string P;
-        public bool e;
-        public DateTimeValue W;
-        public long U;
+        public string Id;
+        public string ConnectionId;
+        public string Sql;
+        public bool Running;
+        public DateTimeValue StartTime;
+        public long RowsAffected;
     }
 
     /// <summary>
     /// Keeps the queries the connections run: Start registers one, End marks it done with its
-    /// row count, B lists them for a connection id and a query id (null for any).
+    /// row count, Find lists them for a connection id and a query id (null for any).
     /// </summary>
-    internal static class mV
+    internal static class QueryStatsRegistry
     {
-        private static readonly List<mm> queries = new List<mm>();
+        private static readonly List<QueryStatsEntry> queries = new List<QueryStatsEntry>();
         private static int lastId;
 
-        public static mm Start(string connectionId, string sql)
+        public static QueryStatsEntry Start(string connectionId, string sql)
         {
-            mm q = new mm();
+            QueryStatsEntry q = new QueryStatsEntry();
             lock (queries)
             {
-                q.t = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
-                q.b = connectionId;
-                q.P = sql;
-                q.e = true;
-                q.W = new DateTimeValue();
+                q.Id = (++lastId).ToString(System.Globalization.CultureInfo.InvariantCulture);
+                q.ConnectionId = connectionId;
+                q.Sql = sql;
+                q.Running = true;
+                q.StartTime = new DateTimeValue();
                 queries.Add(q);
             }
             return q;
         }
 
-        public static void End(mm query, long affectedRows)
+        public static void End(QueryStatsEntry query, long affectedRows)
         {
             lock (queries)
             {
-                query.e = false;
-                query.U = affectedRows;
+                query.Running = false;
+                query.RowsAffected = affectedRows;
             }
         }
 
-        public static mm[] B(string connectionId, string queryId)
+        public static QueryStatsEntry[] Find(string connectionId, string queryId)
         {
             lock (queries)
             {
-                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.b == connectionId) && (StringHelper.Ry(queryId) || q.t == queryId)).ToArray();
+                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.ConnectionId == connectionId) && (StringHelper.Ry(queryId) || q.Id == queryId)).ToArray();
             }
         }
     }
 
     /// <summary>
-    /// The status of the REPLICATE jobs a connection ran (sys_syncstatus): U gives the reader for
-    /// a connection's replication cache, r narrows it to one statement, B moves to the next job.
+    /// The status of the REPLICATE jobs a connection ran (sys_syncstatus): Open gives the reader for
+    /// a connection's replication cache, Select narrows it to one statement, Next moves to the next job;
+    /// the others give the current job's columns.
     /// The provider keeps no replication cache (its cache writers are not in the build), so
     /// there are no jobs to report.
     /// </summary>
-    internal sealed class mS
+    internal sealed class ReplicationStatus
     {
-        private mS() { }
-        public static mS U(ConnectionInfo connection, object cache) { return new mS(); }
-        public void r(SqlReplicateStatement replicate) { }
-        public bool B() { return false; }
-        public string q() { return null; }
-        public string N() { return null; }
-        public string U() { return null; }
-        public string i() { return null; }
-        public string a() { return null; }
-        public DateTimeValue w() { return null; }
-        public DateTimeValue Y() { return null; }
-        public long d() { return 0; }
-        public string K() { return null; }
-        public string V() { return null; }
+        private ReplicationStatus() { }
+        public static ReplicationStatus Open(ConnectionInfo connection, object cache) { return new ReplicationStatus(); }
+        public void Select(SqlReplicateStatement replicate) { }
+        public bool Next() { return false; }
+        public string ReplicateId() { return null; }
+        public string Query() { return null; }
+        public string Source() { return null; }
+        public string Destination() { return null; }
+        public string Other() { return null; }
+        public DateTimeValue LastModTime() { return null; }
+        public DateTimeValue LastRunTime() { return null; }
+        public long AffectedRows() { return 0; }
+        public string Info() { return null; }
+        public string Status() { return null; }
     }
 
     /// <summary>
-    /// Resolves the column references of a metadata query: f takes the columns of the query's
+    /// Resolves the column references of a metadata query: Bind takes the columns of the query's
     /// table (by lower-case table name), Find gives a column of it.
     /// </summary>
-    internal sealed class Tm
+    internal sealed class MetadataColumnResolver
     {
         private IndexTable<string, ColumnSource> tables = new IndexTable<string, ColumnSource>();
-        public Tm(ConnectionInfo connection) { }
-        public void f(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
+        public MetadataColumnResolver(ConnectionInfo connection) { }
+        public void Bind(SqlParser parser, IndexTable<string, ColumnSource> tableColumns) { tables = tableColumns; }
 
         public ColumnInfo Find(string table, string column)
         {
@@ -456,12 +457,12 @@ namespace Twitter.Connector
     /// Walks a metadata query and checks that each column it names is a column of the table; an
     /// unknown column fails the query.
     /// </summary>
-    internal sealed class Fu : ISqlQueryVisitor
+    internal sealed class MetadataColumnValidator : ISqlQueryVisitor
     {
-        private readonly Tm resolver;
+        private readonly MetadataColumnResolver resolver;
         private readonly string table;
 
-        public Fu(ConnectionInfo connection, Tm resolver, string catalog, string schema, string table, IndexTable<string, ColumnSource> tableColumns)
+        public MetadataColumnValidator(ConnectionInfo connection, MetadataColumnResolver resolver, string catalog, string schema, string table, IndexTable<string, ColumnSource> tableColumns)
         {
             this.resolver = resolver;
             this.table = table;
@@ -474,7 +475,7 @@ namespace Twitter.Connector
         public void Visit(SqlColumn column)
         {
             if (column is SqlGeneralColumn && resolver.Find(table, column.GetColumnName()) == null)
-                throw hC.B(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
+                throw MetadataErrors.Create(400, MessageFormatter2.V("The column [{0}] does not exist in the table [{1}].", new object[] { column.GetColumnName(), table }));
         }
     }
 
@@ -482,9 +483,9 @@ namespace Twitter.Connector
     /// The rows of a metadata table read as a result: the statement's columns (all for *) of the
     /// table's layout, each read from a row by its name.
     /// </summary>
-    internal sealed class VS : RowResultSet
+    internal sealed class MetadataResultSet : RowResultSet
     {
-        public VS(IResultSink<ExecutionContext2> rows, SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
+        public MetadataResultSet(IResultSink<ExecutionContext2> rows, SqlQueryStatement select, ConnectionInfo connection, ColumnSource columns)
             : base(Chosen(select, connection, columns), rows.ToList())
         {
         }
@@ -513,64 +514,64 @@ namespace Twitter.Connector
     /// <summary>The metadata's questions to the connection: options, catalogs, tables, columns, procedures, indexes and keys.</summary>
     internal partial class ConnectionInfo
     {
-        private wP lastWrite;
+        private LastWrite lastWrite;
 
-        public IDataTypeExtension oI() { return null; }
-        public DbOption oh() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
-        public bool bO(DbOptions option, bool defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(option, defaultValue); }
-        public string bk(DbOptions option, string defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsString(option, defaultValue); }
-        public object DH(DbOptions option) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option); }
+        public IDataTypeExtension DataTypeExtension() { return null; }
+        public DbOption Options() { return TwitterProviderSetup.DefaultOptionBuilder.Build(); }
+        public bool OptionAsBoolean(DbOptions option, bool defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsBoolean(option, defaultValue); }
+        public string OptionAsString(DbOptions option, string defaultValue) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsString(option, defaultValue); }
+        public object OptionAsObject(DbOptions option) { return TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsObject(option); }
 
-        public string DF(DbOptions option)
+        public string OptionAsList(DbOptions option)
         {
             string[] values = TwitterProviderSetup.DefaultOptionBuilder.GetConfigAsStringArray(option, null);
             return values == null ? null : string.Join(",", values);
         }
 
         /// <summary>Whether the provider supports a feature (ProviderInfo.GetSupportedFeatures).</summary>
-        public bool Ds(string feature)
+        public bool SupportsFeature(string feature)
         {
             return ("," + ProviderInfo.GetSupportedFeatures() + ",").IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0;
         }
 
         /// <summary>Writes a line to the connection's log at a level.</summary>
-        public void bQ(string message, int level) { GetLogger().Log(level, "", message); }
+        public void WriteLog(string message, int level) { GetLogger().Log(level, "", message); }
 
         /// <summary>The data access chain of the connection.</summary>
-        public IDataAccess Rc() { return TwitterProviderSetup.CreateDataAccess(this, DataAccessOptions.Default); }
+        public IDataAccess CreateDataAccess() { return TwitterProviderSetup.CreateDataAccess(this, DataAccessOptions.Default); }
 
-        public CatalogInfo[] G() { return new CatalogInfo[] { new CatalogInfo(Catalog, null) }; }
-        public SchemaInfo[] B(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
+        public CatalogInfo[] Catalogs() { return new CatalogInfo[] { new CatalogInfo(Catalog, null) }; }
+        public SchemaInfo[] Schemas(string catalog) { return new SchemaInfo[] { new SchemaInfo(Catalog, Schema, null) }; }
 
         /// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
-        public yy O(string catalog, string schema, string table, string[] types, oq options)
+        public TableList Tables(string catalog, string schema, string table, string[] types, TableListOptions options)
         {
-            yy tables = new yy(new TableInfo[0]);
+            TableList tables = new TableList(new TableInfo[0]);
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
             if (types == null || Array.Exists(types, t => StringHelper.PB(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
-            if (!options.g) tables.RemoveHidden();
-            if (options.R) tables.U();
+            if (!options.IncludeHidden) tables.RemoveHidden();
+            if (options.SortTables) tables.Sort();
             return tables;
         }
 
-        public yy w(string catalog, string schema, string table, string[] types, oq options) { return O(catalog, schema, table, types, options); }
-        public yy T(string catalog, string schema, string view) { return new yy(GetViews(catalog, schema, view)); }
+        public TableList TablesOfCustomTypes(string catalog, string schema, string table, string[] types, TableListOptions options) { return Tables(catalog, schema, table, types, options); }
+        public TableList Views(string catalog, string schema, string view) { return new TableList(GetViews(catalog, schema, view)); }
 
-        public yy M(string catalog, string schema, string table, bool hidden)
+        public TableList TablesAndViews(string catalog, string schema, string table, bool hidden)
         {
-            yy tables = new yy(GetTables(catalog, schema, table));
+            TableList tables = new TableList(GetTables(catalog, schema, table));
             tables.Add(GetViews(catalog, schema, table));
             return tables;
         }
 
-        public Pq w(string catalog, string schema, string table) { return new Pq(Rc().GetIndexes(catalog, schema, table)); }
-        public ColumnSource f(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
+        public IndexList Indexes(string catalog, string schema, string table) { return new IndexList(CreateDataAccess().GetIndexes(catalog, schema, table)); }
+        public ColumnSource TableColumns(string catalog, string schema, string table) { return new ColumnSource(AllColumns(catalog, schema, table)); }
 
-        /// <summary>A table's columns, without hidden ones unless asked (options.B).</summary>
-        public ColumnInfo[] V(string catalog, string schema, string table, oT options)
+        /// <summary>A table's columns, without hidden ones unless asked (options.IncludeHidden).</summary>
+        public ColumnInfo[] Columns(string catalog, string schema, string table, ColumnListOptions options)
         {
             List<ColumnInfo> columns = new List<ColumnInfo>(AllColumns(catalog, schema, table));
-            if (!options.B) columns.RemoveAll(c => c.GetIsHidden());
+            if (!options.IncludeHidden) columns.RemoveAll(c => c.GetIsHidden());
             return columns.ToArray();
         }
 
@@ -586,18 +587,18 @@ namespace Twitter.Connector
         }
 
         /// <summary>The foreign keys of a table (type 1: imported, 2: exported): the scripts declare none.</summary>
-        public ForeignKeyInfo[] C(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
+        public ForeignKeyInfo[] ForeignKeys(string catalog, string schema, string table, int type) { return new ForeignKeyInfo[0]; }
 
-        public yq o(string catalog, string schema, string procedure, bool hidden) { return new yq(GetProcedures(catalog, schema, procedure)); }
-        public yT r(string catalog, string schema, string procedure) { return new yT(GetProcedureParameters(catalog, schema, procedure)); }
+        public ProcedureList Procedures(string catalog, string schema, string procedure, bool hidden) { return new ProcedureList(GetProcedures(catalog, schema, procedure)); }
+        public ProcedureParameterList ProcedureParameters(string catalog, string schema, string procedure) { return new ProcedureParameterList(GetProcedureParameters(catalog, schema, procedure)); }
 
         /// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
-        public wP RR() { return lastWrite; }
-        internal void SetLastWrite(wP write) { lastWrite = write; }
+        public LastWrite GetLastWrite() { return lastWrite; }
+        internal void SetLastWrite(LastWrite write) { lastWrite = write; }
 
-        public aI N() { return new aI(this); }
+        public MetadataQueryRunner QueryRunner() { return new MetadataQueryRunner(this); }
 
         /// <summary>The cache that REPLICATE fills; the provider keeps none.</summary>
-        public object rh() { return null; }
+        public object ReplicationCache() { return null; }
     }
 }

@@ -8,7 +8,7 @@ using Xunit;
 
 namespace Twitter.Tests
 {
-    public class MendTests
+    public class PagingAndQueryStatsTests
     {
         private sealed class Rows : IRowReceiver
         {
@@ -91,8 +91,8 @@ namespace Twitter.Tests
         {
             // Registered as TwitterCommand registers each statement (the command itself stays
             // behind the licence check).
-            mV.Start("stats-a", "SELECT * FROM Tweets");
-            mV.Start("stats-b", "SELECT * FROM Users");
+            QueryStatsRegistry.Start("stats-a", "SELECT * FROM Tweets");
+            QueryStatsRegistry.Start("stats-b", "SELECT * FROM Users");
             using (TwitterConnection connection = new TwitterConnection("OAuth Access Token=at"))
             {
                 IResultSet result = connection.GetDataAccess().ExecuteQuery(
