@@ -91,7 +91,7 @@ namespace GoogleCalendarProvider
 
         public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query)
         {
-            return new Pv(query);
+            return new MetadataEvaluationResult(query);
         }
 
         public EvdeFen.Sql.IDataConnection GetConnection()

@@ -4,9 +4,9 @@ using EvdeFen.Sql;
 
 namespace GoogleCalendarProvider {
 	/// <summary>The metadata tables can answer a whole query themselves: the result is complete.</summary>
-	internal sealed class Pv : IQueryEvaluationResult {
+	internal sealed class MetadataEvaluationResult : IQueryEvaluationResult {
 		private readonly SQLQuery query;
-		public Pv(SQLQuery query) { this.query = query; }
+		public MetadataEvaluationResult(SQLQuery query) { this.query = query; }
 		public ResultInfo GetResultInfo() { return ResultInfo.Complete; }
 		public SQLQuery GetExecutableQuery() { return query; }
 		public ODataProvider.ValueList<object> GetUnsupportedElements() { return new ODataProvider.ValueList<object>(); }
