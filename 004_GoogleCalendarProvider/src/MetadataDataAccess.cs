@@ -205,7 +205,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
             if (parser.GetSelect() == null)
             {
-                throw Dv.w(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.w(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
@@ -2545,7 +2545,7 @@ namespace GoogleCalendarProvider
                     EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw Dv.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
+                        throw MetadataErrors.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
                     }
 
                     values[i] = parameter.GetValueAsString();
@@ -2626,7 +2626,7 @@ namespace GoogleCalendarProvider
                 EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName());
                 if (parameter == null)
                 {
-                    throw Dv.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
+                    throw MetadataErrors.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
                 }
 
                 return parameter.GetValueAsString();

@@ -15,7 +15,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Makes the metadata's errors: w gives the provider error of a code.</summary>
-	internal static class Dv {
+	internal static class MetadataErrors {
 		public static Exception w(int code, string message) { return ExceptionMapper.Create(code, message); }
 	}
 
