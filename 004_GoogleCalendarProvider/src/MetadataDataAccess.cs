@@ -1049,7 +1049,7 @@ namespace GoogleCalendarProvider
                 // type code.
                 if (ConnectionStringUtil.md(dataTypeName))
                 {
-                    dataTypeName = cv.L(dataType);
+                    dataTypeName = DataTypeNames.L(dataType);
                 }
 
                 row.st("DataTypeName", dataTypeName);

@@ -26,7 +26,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>The type name of an engine data type (L).</summary>
-	internal static class cv {
+	internal static class DataTypeNames {
 		public static string L(int dataType) { return ColumnFilter.a(dataType); }
 	}
 
