@@ -2072,7 +2072,7 @@ namespace GoogleCalendarProvider
         }
 
         /// <summary>
-        /// Supports only LIKE and =, both through StringHelper2.f and Qc.Q. Any other operator, or
+        /// Supports only LIKE and =, both through StringHelper2.f and LikeMatcher.Q. Any other operator, or
         /// a null cell, drops the row.
         /// </summary>
         private static SimpleList<HttpHeaderSet> FilterRows(string columnName, string comparison, string value, SimpleList<HttpHeaderSet> rows)
@@ -2092,7 +2092,7 @@ namespace GoogleCalendarProvider
                     bool matched = false;
                     if (StringHelper2.f(comparison, "LIKE"))
                     {
-                        matched = Qc.Q(cell, ConnectionStringUtil.mE(value));
+                        matched = LikeMatcher.Q(cell, ConnectionStringUtil.mE(value));
                     }
                     else if (comparison.Equals("="))
                     {

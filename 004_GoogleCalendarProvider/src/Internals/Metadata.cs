@@ -31,7 +31,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Matches a value against a LIKE pattern (Q).</summary>
-	internal static class Qc {
+	internal static class LikeMatcher {
 		public static bool Q(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
 	}
 
