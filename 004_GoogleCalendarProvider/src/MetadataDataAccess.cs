@@ -564,7 +564,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListTables(string catalogName, string schemaName, string tableName, string[] tableTypes, SimpleList<ExtraColumnMapping> mappings)
         {
-            YD options = new YD();
+            TableListOptions options = new TableListOptions();
             options.M = connection.Rj(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
             options.d = false;
             options.N = ProviderConfig.OptionsBuilder.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
@@ -959,7 +959,7 @@ namespace GoogleCalendarProvider
             }
             else
             {
-                Ye options = new Ye();
+                ColumnListOptions options = new ColumnListOptions();
                 options.L = true;
                 options.D = false;
                 options.A = true;

@@ -36,14 +36,14 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>How tables are listed: expand catalogs and schemas (M), include hidden ones (d), sort (N).</summary>
-	internal sealed class YD {
+	internal sealed class TableListOptions {
 		public bool M;
 		public bool d;
 		public bool N;
 	}
 
 	/// <summary>How columns are listed: with pseudo columns (L), hidden ones (D), resolved types (A), the API call column (E).</summary>
-	internal sealed class Ye {
+	internal sealed class ColumnListOptions {
 		public bool L;
 		public bool D;
 		public bool A;

@@ -137,7 +137,7 @@ namespace GoogleCalendarProvider {
 		public Le w(string catalog, string schema, string procedure) { return new Le(GetProcedureParameters(catalog, schema, procedure)); }
 
 		/// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
-		public TableCollection T(string catalog, string schema, string table, string[] types, YD options) {
+		public TableCollection T(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableCollection tables = new TableCollection();
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
@@ -146,10 +146,10 @@ namespace GoogleCalendarProvider {
 			return tables;
 		}
 
-		public TableCollection i(string catalog, string schema, string table, string[] types, YD options) { return T(catalog, schema, table, types, options); }
+		public TableCollection i(string catalog, string schema, string table, string[] types, TableListOptions options) { return T(catalog, schema, table, types, options); }
 
 		/// <summary>A table's columns, without hidden ones unless asked (options.D).</summary>
-		public ColumnInfo[] c(string catalog, string schema, string table, Ye options) {
+		public ColumnInfo[] c(string catalog, string schema, string table, ColumnListOptions options) {
 			ColumnInfoCollection columns = new ColumnInfoCollection(GetColumns(catalog, schema, table));
 			if (!options.D) columns.RemoveMatching(1001, "");
 			return columns.ToArray();
