@@ -772,7 +772,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListIndexes(string catalogName, string schemaName, string tableName)
         {
-            mD indexes = null;
+            IndexInfoCollection indexes = null;
             indexes = connection.r(catalogName, schemaName, tableName);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
@@ -1199,7 +1199,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListProcedures(string catalogName, string schemaName, string procedureName, string procedureType)
         {
-            LD procedures = connection.L(catalogName, schemaName, procedureName, false);
+            ProcedureInfoCollection procedures = connection.L(catalogName, schemaName, procedureName, false);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
                 procedures.p(5, schemaPattern, "SchemaName");
@@ -1233,7 +1233,7 @@ namespace GoogleCalendarProvider
 
         private SimpleList<HttpHeaderSet> ListProcedureParameters(string catalogName, string schemaName, string procedureName, string parameterName)
         {
-            Le procedureParameters = connection.w(catalogName, schemaName, procedureName);
+            ParameterInfoCollection procedureParameters = connection.w(catalogName, schemaName, procedureName);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
                 procedureParameters.p(5, schemaPattern, "SchemaName");

@@ -57,8 +57,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>The indexes of tables (c gives one).</summary>
-	internal sealed class mD : MetadataCollection<IndexInfo> {
-		public mD(IndexInfo[] items) : base(items) { }
+	internal sealed class IndexInfoCollection : MetadataCollection<IndexInfo> {
+		public IndexInfoCollection(IndexInfo[] items) : base(items) { }
 		public IndexInfo c(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(IndexInfo t) { return t.GetIndexName(); }
 		protected internal override string GetFieldValue(IndexInfo t, string field) {
@@ -67,8 +67,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Procedures (B gives one).</summary>
-	internal sealed class LD : MetadataCollection<SpInfo> {
-		public LD(SpInfo[] items) : base(items) { }
+	internal sealed class ProcedureInfoCollection : MetadataCollection<SpInfo> {
+		public ProcedureInfoCollection(SpInfo[] items) : base(items) { }
 		public SpInfo B(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpInfo t) { return t.GetProcedureName(); }
 		protected internal override string GetFieldValue(SpInfo t, string field) {
@@ -77,8 +77,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Procedure parameters (a gives one).</summary>
-	internal sealed class Le : MetadataCollection<SpParameterInfo> {
-		public Le(SpParameterInfo[] items) : base(items) { }
+	internal sealed class ParameterInfoCollection : MetadataCollection<SpParameterInfo> {
+		public ParameterInfoCollection(SpParameterInfo[] items) : base(items) { }
 		public SpParameterInfo a(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpParameterInfo t) { return t.GetParameterName(); }
 		protected internal override string GetFieldValue(SpParameterInfo t, string field) {

@@ -132,9 +132,9 @@ namespace GoogleCalendarProvider {
 		public SchemaInfo[] N(string catalog) { return GetDataAccess().GetSchemas(catalog); }
 		public ColumnInfoCollection p(string catalog, string schema, string table) { return new ColumnInfoCollection(GetColumns(catalog, schema, table)); }
 		public TableCollection B(string catalog, string schema, string view) { return new TableCollection(GetViews(catalog, schema, view)); }
-		public mD r(string catalog, string schema, string table) { return new mD(GetDataAccess().GetIndexes(catalog, schema, table)); }
-		public LD L(string catalog, string schema, string procedure, bool withHidden) { return new LD(GetProcedures(catalog, schema, procedure)); }
-		public Le w(string catalog, string schema, string procedure) { return new Le(GetProcedureParameters(catalog, schema, procedure)); }
+		public IndexInfoCollection r(string catalog, string schema, string table) { return new IndexInfoCollection(GetDataAccess().GetIndexes(catalog, schema, table)); }
+		public ProcedureInfoCollection L(string catalog, string schema, string procedure, bool withHidden) { return new ProcedureInfoCollection(GetProcedures(catalog, schema, procedure)); }
+		public ParameterInfoCollection w(string catalog, string schema, string procedure) { return new ParameterInfoCollection(GetProcedureParameters(catalog, schema, procedure)); }
 
 		/// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
 		public TableCollection T(string catalog, string schema, string table, string[] types, TableListOptions options) {
