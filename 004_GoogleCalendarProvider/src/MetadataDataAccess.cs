@@ -930,7 +930,7 @@ namespace GoogleCalendarProvider
                     }
                 }
 
-                HttpHeaderSet row = new ExecutionGate(new HttpResponseWriter("", new vHb(false, tablesViewsOrdinals, values, null)), true);
+                HttpHeaderSet row = new ExecutionGate(new HttpResponseWriter("", new MetadataRowSource(false, tablesViewsOrdinals, values, null)), true);
                 rows.Add(row);
             }
 

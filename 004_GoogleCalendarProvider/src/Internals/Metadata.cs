@@ -87,15 +87,15 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>A metadata row made from a column map and values.</summary>
-	internal sealed class vHb {
+	internal sealed class MetadataRowSource {
 		public readonly ObjectDictionary Map;
 		public readonly CallbackList Values;
-		public vHb(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
+		public MetadataRowSource(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
 	}
 
 	internal sealed partial class HttpResponseWriter {
-		public readonly vHb Source;
-		public HttpResponseWriter(string prefix, vHb source) { Source = source; }
+		public readonly MetadataRowSource Source;
+		public HttpResponseWriter(string prefix, MetadataRowSource source) { Source = source; }
 	}
 
 	/// <summary>A row whose names are a shared column map and whose values are a list.</summary>

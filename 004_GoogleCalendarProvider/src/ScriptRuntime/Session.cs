@@ -20,7 +20,7 @@ namespace GoogleCalendarProvider
 		/// <summary>The input record as a row that writes through to it.</summary>
 		public HttpHeaderSet dn()
 		{
-			return new ExecutionGate(new HttpResponseWriter("", new vHb(true, input.getColumnMap(), input.getValues(), null)), false);
+			return new ExecutionGate(new HttpResponseWriter("", new MetadataRowSource(true, input.getColumnMap(), input.getValues(), null)), false);
 		}
 
 		/// <summary>Runs a script procedure: refused, the script interpreter isn't in this build.</summary>
