@@ -2328,7 +2328,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.IDataAccess access = nativeConnection.AP();
             while (access != null)
             {
-                if (access is vem)
+                if (access is IEnhancedSqlAccess)
                 {
                     supported = true;
                 }

@@ -316,7 +316,7 @@ namespace GoogleCalendarProvider {
 	/// request takes only its inputs), runs in memory (the engine's SqlMemoryQuery) over each
 	/// table read below as SELECT * (one table with its WHERE).
 	/// </summary>
-	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess, vem {
+	internal class ProtocolTracingStreamBuilder : ProxyIDataAccess, IEnhancedSqlAccess {
 		public ProtocolTracingStreamBuilder(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {

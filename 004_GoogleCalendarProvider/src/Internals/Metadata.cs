@@ -107,7 +107,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>The enhanced-SQL layer of a data-access chain.</summary>
-	internal interface vem { }
+	internal interface IEnhancedSqlAccess { }
 
 	/// <summary>
 	/// Resolves the column references of a metadata query: U takes the columns of the query's
