@@ -223,7 +223,7 @@ namespace GoogleCalendarProvider
                     tableColumns.x(select.GetTableName().ToLower(), new ColumnInfoCollection(columns));
                 }
 
-                AP resolver = new AP(connection);
+                MetadataColumnResolver resolver = new MetadataColumnResolver(connection);
                 resolver.U(parser, tableColumns);
                 Pb visitor = new Pb(connection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableColumns);
                 select.Accept(visitor);

@@ -113,10 +113,10 @@ namespace GoogleCalendarProvider {
 	/// Resolves the column references of a metadata query: U takes the columns of the query's
 	/// table (by lower-case table name), Find gives a column of it.
 	/// </summary>
-	internal sealed class AP {
+	internal sealed class MetadataColumnResolver {
 		private readonly NativeConnection2 connection;
 		private KeyedRows<string, ColumnInfoCollection> tables = new KeyedRows<string, ColumnInfoCollection>();
-		public AP(NativeConnection2 connection) { this.connection = connection; }
+		public MetadataColumnResolver(NativeConnection2 connection) { this.connection = connection; }
 		public void U(SqlParser parser, KeyedRows<string, ColumnInfoCollection> tableColumns) { tables = tableColumns; }
 		public ColumnInfo Find(string table, string column) {
 			ColumnInfoCollection columns = table == null ? null : tables.getValue(table.ToLower());
@@ -130,9 +130,9 @@ namespace GoogleCalendarProvider {
 	/// an unknown column fails the query.
 	/// </summary>
 	internal sealed class Pb : ISqlQueryVisitor {
-		private readonly AP resolver;
+		private readonly MetadataColumnResolver resolver;
 		private readonly string table;
-		public Pb(NativeConnection2 connection, AP resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
+		public Pb(NativeConnection2 connection, MetadataColumnResolver resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
