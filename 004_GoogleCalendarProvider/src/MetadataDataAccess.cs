@@ -225,7 +225,7 @@ namespace GoogleCalendarProvider
 
                 MetadataColumnResolver resolver = new MetadataColumnResolver(connection);
                 resolver.U(parser, tableColumns);
-                Pb visitor = new Pb(connection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableColumns);
+                ColumnReferenceVisitor visitor = new ColumnReferenceVisitor(connection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableColumns);
                 select.Accept(visitor);
             }
 

@@ -129,10 +129,10 @@ namespace GoogleCalendarProvider {
 	/// Walks a metadata query and checks that each column it names is a column of the table;
 	/// an unknown column fails the query.
 	/// </summary>
-	internal sealed class Pb : ISqlQueryVisitor {
+	internal sealed class ColumnReferenceVisitor : ISqlQueryVisitor {
 		private readonly MetadataColumnResolver resolver;
 		private readonly string table;
-		public Pb(NativeConnection2 connection, MetadataColumnResolver resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
+		public ColumnReferenceVisitor(NativeConnection2 connection, MetadataColumnResolver resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
