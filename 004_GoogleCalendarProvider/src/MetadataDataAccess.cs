@@ -700,7 +700,7 @@ namespace GoogleCalendarProvider
                     // When there is no in-memory result list, the rows are read back from the
                     // LastResultInfo result set. If opening it fails, the rows already built are
                     // returned, which here is always an empty list.
-                    ef executor = connection.S();
+                    MetadataQueryRunner executor = connection.S();
                     EvdeFen.Sql.IResultSet resultSet;
                     ColumnInfoCollection metadata;
                     try

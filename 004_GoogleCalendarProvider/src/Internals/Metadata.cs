@@ -145,9 +145,9 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Runs a query for the metadata: J gives the result of reading a whole table.</summary>
-	internal sealed class ef {
+	internal sealed class MetadataQueryRunner {
 		private readonly NativeConnection2 connection;
-		public ef(NativeConnection2 connection) { this.connection = connection; }
+		public MetadataQueryRunner(NativeConnection2 connection) { this.connection = connection; }
 		public IResultSet J(string table) {
 			return connection.GetDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
 		}

@@ -161,7 +161,7 @@ namespace GoogleCalendarProvider {
 			return relational == null ? new ForeignKeyInfo[0] : relational.GetForeignKeys(catalog, schema, table, type) ?? new ForeignKeyInfo[0];
 		}
 
-		public ef S() { return new ef(this); }
+		public MetadataQueryRunner S() { return new MetadataQueryRunner(this); }
 
 		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
 		public CacheTableWriter AA() { return lastResult; }
