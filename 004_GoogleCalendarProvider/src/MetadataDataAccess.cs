@@ -1310,7 +1310,7 @@ namespace GoogleCalendarProvider
                 replicate = EvdeFen.Sql.SqlParser.Parse(replicateQuery).GetReplicate();
             }
 
-            jg status = jg.x(connection, connection.FW());
+            SyncStatusReader status = SyncStatusReader.x(connection, connection.FW());
             status.x(replicate);
             while (status.D())
             {

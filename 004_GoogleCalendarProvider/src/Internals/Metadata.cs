@@ -188,9 +188,9 @@ namespace GoogleCalendarProvider {
 	/// The provider runs no replication (its cache executor is not in the build), so there are no
 	/// jobs to report.
 	/// </summary>
-	internal sealed class jg {
-		private jg() { }
-		public static jg x(NativeConnection2 connection, object cache) { return new jg(); }
+	internal sealed class SyncStatusReader {
+		private SyncStatusReader() { }
+		public static SyncStatusReader x(NativeConnection2 connection, object cache) { return new SyncStatusReader(); }
 		public void x(SqlReplicateStatement replicate) { }
 		public bool D() { return false; }
 		public string T() { return null; }
