@@ -1288,8 +1288,8 @@ namespace GoogleCalendarProvider
         private SimpleList<HttpHeaderSet> ListQueryStats(string connectionId, string queryId)
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
-            jK[] stats = ProgressTracker.g(connectionId, queryId);
-            foreach (jK stat in stats)
+            QueryStatEntry[] stats = ProgressTracker.g(connectionId, queryId);
+            foreach (QueryStatEntry stat in stats)
             {
                 rows.Add(ToQueryStatRow(stat));
             }
@@ -1347,7 +1347,7 @@ namespace GoogleCalendarProvider
             return rows;
         }
 
-        private static HttpHeaderSet ToQueryStatRow(jK stat)
+        private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
             HttpHeaderSet row = RowFactory.Y();
             row.st("Id", stat.o);

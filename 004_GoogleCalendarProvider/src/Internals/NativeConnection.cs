@@ -290,7 +290,7 @@ namespace GoogleCalendarProvider {
 
 		public IResultSet Execute(QueryParameterCollection parameters) {
 			QueryHelper.BindParameters(query, parameters, null);
-			jK stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
+			QueryStatEntry stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
 			long start = StopwatchClock.B();
 			try {
 				if (query.GetStatementType() == StatementType.CACHE) {

@@ -6,7 +6,7 @@ namespace GoogleCalendarProvider {
 	/// One query a connection ran or runs (sys_querystats): its id (o), connection id (E), SQL
 	/// (Q), whether it still runs (B), its start (D) and the rows it affected (C).
 	/// </summary>
-	internal sealed class jK {
+	internal sealed class QueryStatEntry {
 		public string o;
 		public string E;
 		public string Q;
@@ -20,11 +20,11 @@ namespace GoogleCalendarProvider {
 	/// count, g lists them for a connection id and a query id (null for any).
 	/// </summary>
 	internal static class ProgressTracker {
-		private static readonly List<jK> queries = new List<jK>();
+		private static readonly List<QueryStatEntry> queries = new List<QueryStatEntry>();
 		private static int lastId;
 
-		public static jK Start(string connectionId, string sql) {
-			jK q = new jK();
+		public static QueryStatEntry Start(string connectionId, string sql) {
+			QueryStatEntry q = new QueryStatEntry();
 			lock (queries) {
 				q.o = (++lastId).ToString();
 				q.E = connectionId;
@@ -36,7 +36,7 @@ namespace GoogleCalendarProvider {
 			return q;
 		}
 
-		public static void End(jK query, long affectedRows) {
+		public static void End(QueryStatEntry query, long affectedRows) {
 			lock (queries) {
 				query.B = false;
 				query.C = affectedRows;
@@ -49,7 +49,7 @@ namespace GoogleCalendarProvider {
 		/// <summary>Counts rows written.</summary>
 		public static void K(string id, long rows) { WriteProgress progress = TransactionHelper.Get(id); if (progress != null) progress.Rows += rows; }
 
-		public static jK[] g(string connectionId, string queryId) {
+		public static QueryStatEntry[] g(string connectionId, string queryId) {
 			lock (queries) {
 				return queries.FindAll(q => (connectionId == null || q.E == connectionId) && (queryId == null || q.o == queryId)).ToArray();
 			}
