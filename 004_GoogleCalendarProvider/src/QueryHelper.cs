@@ -1269,7 +1269,7 @@ namespace GoogleCalendarProvider {
     }
 
     public static ColumnCriteriaBuilder BuildColumnCriteria(SqlGeneralColumn b, ColumnCriteriaBuilder h, ColumnInfoCollection k, string l) {
-      h.AF(QueryHelper.qE.COLUMN);
+      h.AF(QueryHelper.OperandKind.COLUMN);
       ColumnInfo m = FindColumnInfo(b.GetColumnName(), k);
       string q;
       ColumnCriteriaBuilder s;
@@ -1298,20 +1298,20 @@ namespace GoogleCalendarProvider {
       // below is tested.
       bool m = !(k.GetValueType() == SqlValueType.STRING);
       if (!m) {
-        h.AF(QueryHelper.qE.STRING);
+        h.AF(QueryHelper.OperandKind.STRING);
       }
 
       m = !(k.GetValueType() == SqlValueType.DATETIME);
       if (!m) {
-        h.AF(QueryHelper.qE.DATETIME);
+        h.AF(QueryHelper.OperandKind.DATETIME);
       } else {
         m = !(k.GetValueType() == SqlValueType.NUMBER);
         if (!m) {
-          h.AF(QueryHelper.qE.FLOAT);
+          h.AF(QueryHelper.OperandKind.FLOAT);
         } else {
           m = !(k.GetValueType() == SqlValueType.BOOLEAN);
           if (!m) {
-            h.AF(QueryHelper.qE.BOOLEAN);
+            h.AF(QueryHelper.OperandKind.BOOLEAN);
           }
         }
       }
@@ -1320,7 +1320,7 @@ namespace GoogleCalendarProvider {
       // A NULL value overrides whatever kind and text were set above.
       m = !(k.GetValueType() == SqlValueType.NULL);
       if (!m) {
-        h.AF(QueryHelper.qE.NULL);
+        h.AF(QueryHelper.OperandKind.NULL);
         h.AG(null);
       }
 
@@ -1340,7 +1340,7 @@ namespace GoogleCalendarProvider {
       }
 
       h.Ak(k);
-      h.AF(QueryHelper.qE.ARRAY);
+      h.AF(QueryHelper.OperandKind.ARRAY);
       ColumnCriteriaBuilder q = h;
       return q;
     }
@@ -1539,7 +1539,7 @@ namespace GoogleCalendarProvider {
       }
 
       // True only when both the column side and the value side got a kind.
-      s = h.XA() != QueryHelper.qE.NONE && !(k.XA() == QueryHelper.qE.NONE);
+      s = h.XA() != QueryHelper.OperandKind.NONE && !(k.XA() == QueryHelper.OperandKind.NONE);
       return s;
     }
 
