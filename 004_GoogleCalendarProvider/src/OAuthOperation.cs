@@ -38,12 +38,12 @@ namespace GoogleCalendarProvider {
 			Document executor = null;
 			bool flag = !text.Equals("googleauthGetOAuthAccessToken");
 			if (!flag) {
-				executor = new buo();
+				executor = new GetOAuthAccessTokenOperation();
 			}
 			else {
 				bool flag2 = !text.Equals("googleauthGetOAuthAuthorizationURL");
 				if (!flag2) {
-					executor = new buv();
+					executor = new GetOAuthAuthorizationUrlOperation();
 				}
 				else {
 					throw ProviderErrors.CreateException("OAuthException", "Unknown operation: {0}", new object[]{

@@ -8,7 +8,7 @@ namespace GoogleCalendarProvider {
 	/// server's token endpoint, with the OAuthClientId and OAuthClientSecret settings, and hands on
 	/// one row with authtoken, refresh_token and expires_in.
 	/// </summary>
-	internal class buo : Document, IRequestCallback {
+	internal class GetOAuthAccessTokenOperation : Document, IRequestCallback {
 		internal const string TokenUrl = "https://accounts.google.com/o/oauth2/token";
 		private readonly OptionSet response = new OptionSet();
 
@@ -73,7 +73,7 @@ namespace GoogleCalendarProvider {
 	/// made from the OAuthClientId setting and the scope, callback URL, approval prompt, access
 	/// type and state inputs; hands on one row with url.
 	/// </summary>
-	internal class buv : Document {
+	internal class GetOAuthAuthorizationUrlOperation : Document {
 		internal const string AuthorizationUrl = "https://accounts.google.com/o/oauth2/auth";
 
 		public string GetRootElement() { return ""; }
@@ -84,13 +84,13 @@ namespace GoogleCalendarProvider {
 			if (ConnectionStringUtil.md(clientId))
 				throw new KeywordException("OAuthException", "The OAuthClientId must be specified.");
 			StringBuilder query = new StringBuilder();
-			buo.Add(query, "scope", settings.getValue("scope") ?? "https://www.googleapis.com/auth/calendar");
-			buo.Add(query, "redirect_uri", settings.getValue("redirect_uri") ?? "urn:ietf:wg:oauth:2.0:oob");
-			buo.Add(query, "response_type", ConnectionStringUtil.mJ(settings.getValue("response_type") ?? "CODE"));
-			buo.Add(query, "client_id", clientId);
-			buo.Add(query, "access_type", ConnectionStringUtil.mJ(settings.getValue("access_type") ?? "OFFLINE"));
-			buo.Add(query, "approval_prompt", ConnectionStringUtil.mJ(settings.getValue("approval_prompt") ?? "AUTO"));
-			buo.Add(query, "state", settings.getValue("State"));
+			GetOAuthAccessTokenOperation.Add(query, "scope", settings.getValue("scope") ?? "https://www.googleapis.com/auth/calendar");
+			GetOAuthAccessTokenOperation.Add(query, "redirect_uri", settings.getValue("redirect_uri") ?? "urn:ietf:wg:oauth:2.0:oob");
+			GetOAuthAccessTokenOperation.Add(query, "response_type", ConnectionStringUtil.mJ(settings.getValue("response_type") ?? "CODE"));
+			GetOAuthAccessTokenOperation.Add(query, "client_id", clientId);
+			GetOAuthAccessTokenOperation.Add(query, "access_type", ConnectionStringUtil.mJ(settings.getValue("access_type") ?? "OFFLINE"));
+			GetOAuthAccessTokenOperation.Add(query, "approval_prompt", ConnectionStringUtil.mJ(settings.getValue("approval_prompt") ?? "AUTO"));
+			GetOAuthAccessTokenOperation.Add(query, "state", settings.getValue("State"));
 			context.getTableRow().setValue("url", AuthorizationUrl + "?" + query);
 			context.next();
 		}
