@@ -14,8 +14,8 @@ namespace RssDataProvider
 
 		 protected internal bool includeNulls;
 
-		 protected internal pGp xpath;
-		 protected internal pGp repeatLookAheads;
+		 protected internal ObjectList xpath;
+		 protected internal ObjectList repeatLookAheads;
 		 protected internal bool isUpdate;
 		 private bool preserveWhitespace;
 		 private bool m_SupportWithPaths;

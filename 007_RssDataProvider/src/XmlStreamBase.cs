@@ -153,8 +153,8 @@ namespace RssDataProvider
 		{
 			 private string[] name = new string[16];
 			 private int[] iidx = new int[16];
-			 private pGp[] inames = new pGp[16];
-			 private pGp[] iparents = new pGp[16];
+			 private ObjectList[] inames = new ObjectList[16];
+			 private ObjectList[] iparents = new ObjectList[16];
 
 			 private int nsize = 16;
 			 private int count = 0;
@@ -174,19 +174,19 @@ namespace RssDataProvider
 					ArrayUtil.S(iidx, 0, tempInt, 0, count);
 					iidx = tempInt;
 
-					pGp[] temp = new pGp[nsize];
+					ObjectList[] temp = new ObjectList[nsize];
 					ArrayUtil.S(inames, 0, temp, 0, count);
 					inames = temp;
 
-					pGp[] temp2 = new pGp[nsize];
+					ObjectList[] temp2 = new ObjectList[nsize];
 					ArrayUtil.S(iparents, 0, temp2, 0, count);
 					iparents = temp2;
 				}
 
 				if (inames[count] == null)
 				{
-					inames[count] = new pGp();
-					iparents[count] = new pGp();
+					inames[count] = new ObjectList();
+					iparents[count] = new ObjectList();
 				}
 
 				int currIdx = 0;

@@ -5,7 +5,7 @@ namespace RssDataProvider
     using System.Collections.Generic;
 
     /// <summary>A list of paths (or counters): T the count, i the item at an index.</summary>
-    internal sealed class pGp : ItemList<object>
+    internal sealed class ObjectList : ItemList<object>
     {
         public int T() => Count;
 
