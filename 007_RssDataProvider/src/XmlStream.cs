@@ -62,7 +62,7 @@ namespace RssDataProvider
 
 		 protected internal XmlReaderWrapper reader;
 
-		 protected internal cJ background;
+		 protected internal BackgroundRowPusher background;
 
 		 protected internal string m_Node;
 

@@ -91,7 +91,7 @@ namespace RssDataProvider
     }
 
     /// <summary>Pushes the rows of a handler that reads in the background, one at a time.</summary>
-    internal sealed class cJ
+    internal sealed class BackgroundRowPusher
     {
         private readonly object gate = new object();
 
