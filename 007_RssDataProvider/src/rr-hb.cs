@@ -294,9 +294,9 @@ namespace RssDataProvider
 
     internal class AttributePairBase : Asn1Sequence
     {
-        internal Nto first = new Nto();
+        internal AttributeTypeOid first = new AttributeTypeOid();
 
-        internal Ntw second = new Ntw();
+        internal AttributeValues second = new AttributeValues();
 
         public AttributePairBase()
         {

@@ -412,12 +412,12 @@ namespace RssDataProvider
     }
 
     /// <summary>The attribute type of a PKCS#12 attribute.</summary>
-    internal class Nto : Asn1ObjectIdentifier
+    internal class AttributeTypeOid : Asn1ObjectIdentifier
     {
     }
 
     /// <summary>The attribute values of a PKCS#12 attribute.</summary>
-    internal class Ntw : Asn1Value
+    internal class AttributeValues : Asn1Value
     {
     }
 
