@@ -477,14 +477,14 @@ public XmlReaderWrapper():this(null)
 {}
 public XmlReaderWrapper(NativeXmlSettings listener):this(listener,null)
 {}
-private Nop parser=null;
+private XmlReaderCore parser=null;
 NativeXmlSettings listener=null;
 public XmlReaderWrapper(NativeXmlSettings listener,object owner)
 {
 this.listener=listener;
 try
 {
-parser=new Nop(this,owner==null?this:owner);
+parser=new XmlReaderCore(this,owner==null?this:owner);
 parser.go(true);
 parser.gN(true);
 parser.gj(true);

@@ -1,5 +1,5 @@
 // The part's XML reader core, written from its callers (XmlReaderWrapper in RssDataProvider.2.cs,
-// XPathHelper, XmlHandles, XmlStream): Nop loads a document (from a file or text), moves a
+// XPathHelper, XmlHandles, XmlStream): XmlReaderCore loads a document (from a file or text), moves a
 // current position over it by position paths ("/[1]/", "[2]", "name[1]", ".."), and reports the
 // document's events to its owner. It works on System.Xml.
 namespace RssDataProvider
@@ -109,7 +109,7 @@ namespace RssDataProvider
     }
 
     /// <summary>The XML reader behind XmlReaderWrapper.</summary>
-    internal class Nop : IDisposable
+    internal class XmlReaderCore : IDisposable
     {
         private readonly XmlReaderWrapper events;
         private readonly StringBuilder input = new StringBuilder();
@@ -120,7 +120,7 @@ namespace RssDataProvider
         private bool ignoreWhitespace = true;
         private bool preserveWhitespace;
 
-        public Nop(XmlReaderWrapper events, object owner) { this.events = events; }
+        public XmlReaderCore(XmlReaderWrapper events, object owner) { this.events = events; }
 
         public void go(bool value) { ignoreComments = value; }
         public void gN(bool value) { }
