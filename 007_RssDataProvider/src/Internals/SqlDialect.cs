@@ -73,7 +73,7 @@ namespace RssDataProvider
     }
 
     /// <summary>The data type code of a .NET type (r).</summary>
-    internal static class Yp
+    internal static class DataTypeMapper
     {
         public static int r(Type type)
         {
@@ -221,7 +221,7 @@ namespace RssDataProvider
             {
                 SqlTable table = statement != null ? gC(statement, i) : null;
                 string name = reader.GetName(i);
-                metaInfos.Add(new MetaInfo(-1, table == null ? "" : table.GetCatalog(), table == null ? "" : table.GetSchema(), table == null ? null : table.GetName(), table == null ? null : table.GetName(), name, name, Yp.r(reader.GetFieldType(i)), 0, 2000, 0, 0, false, false, false, true, true, false, false, null, null, null));
+                metaInfos.Add(new MetaInfo(-1, table == null ? "" : table.GetCatalog(), table == null ? "" : table.GetSchema(), table == null ? null : table.GetName(), table == null ? null : table.GetName(), name, name, DataTypeMapper.r(reader.GetFieldType(i)), 0, 2000, 0, 0, false, false, false, true, true, false, false, null, null, null));
             }
             return metaInfos;
         }
