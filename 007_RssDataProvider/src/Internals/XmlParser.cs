@@ -1,4 +1,4 @@
-// The part's XML reader core, written from its callers (XmlReaderWrapper in RssDataProvider.2.cs,
+// The part's XML reader core, written from its callers (XmlReaderWrapper in XmlOperations.cs,
 // XPathHelper, XmlHandles, XmlStream): XmlReaderCore loads a document (from a file or text), moves a
 // current position over it by position paths ("/[1]/", "[2]", "name[1]", ".."), and reports the
 // document's events to its owner. It works on System.Xml.
