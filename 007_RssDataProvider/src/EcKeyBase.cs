@@ -200,7 +200,7 @@ namespace RssDataProvider
 			}
 			else
 			{
-				EcPrimeField field = (EcPrimeField)(parameters.h().j());
+				EcPrimeField field = parameters.h().j();
 				EcCurveTable entry = new EcCurveTable(ToByteArray(field.i()), ToByteArray(parameters.h().f()), ToByteArray(parameters.h().Q()), ToByteArray(parameters.a().x()), ToByteArray(parameters.a().f()), ToByteArray(parameters.c()), parameters.h().D());
 				result = entry.P();
 			}

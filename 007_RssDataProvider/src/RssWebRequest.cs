@@ -665,7 +665,7 @@ namespace RssDataProvider {
             if (match != null) {
                 string code = errorCode;
                 if (JsonText.XO(code)) {
-                    code = ((FtpException)match).V();
+                    code = match.V();
                 }
 
                 ErrorResult result = new ErrorResult(code, this.message.ToString());
@@ -824,7 +824,7 @@ namespace RssDataProvider {
 
     internal class AttachedSource : ChannelBase,IAttachable {
         protected internal override void Attach(ChannelHost host) {
-            host.L((IAttachable)this);
+            host.L(this);
         }
 
         protected internal override void Detach(ChannelHost host) {

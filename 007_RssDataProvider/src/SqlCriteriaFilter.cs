@@ -36,47 +36,47 @@ namespace RssDataProvider {
                 return;
             }
             EvdeFen.Sql.ComparisonType type = this.comparisonType;
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.EQUAL) || ((object)type).Equals((object)EvdeFen.Sql.ComparisonType.CONTAINS)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.EQUAL) || type.Equals(EvdeFen.Sql.ComparisonType.CONTAINS)) {
                 this.strategy = new SqlCriteriaFilter.EqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.BIGGER)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.BIGGER)) {
                 this.strategy = new SqlCriteriaFilter.GreaterThanStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.GreaterOrEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.SMALLER)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.SMALLER)) {
                 this.strategy = new SqlCriteriaFilter.LessThanStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.LessOrEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.NOT_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.NOT_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.NotEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IS)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IS)) {
                 this.strategy = new SqlCriteriaFilter.IsNullStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IS_NOT)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IS_NOT)) {
                 this.strategy = new SqlCriteriaFilter.IsNotNullStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.LIKE)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.LIKE)) {
                 this.strategy = new SqlCriteriaFilter.LikeStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IN)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IN)) {
                 this.strategy = new SqlCriteriaFilter.InListStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.NOT_IN)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.NOT_IN)) {
                 this.strategy = new SqlCriteriaFilter.NotInListStrategy();
                 return;
             }
@@ -109,7 +109,7 @@ namespace RssDataProvider {
             // or null check is involved on this node or its base.
             bool alwaysTrue = (base.c().IsVisible() || base.x().IsVisible()) && (!this.HasTableAlias() && !this.RequiresNullCheck());
             if (alwaysTrue) {
-                this.OO((IValue)MatchResult.g);
+                this.OO(MatchResult.g);
             }
         }
 
@@ -146,7 +146,7 @@ namespace RssDataProvider {
                         // marked MatchResult.g. No text is returned here; control falls through to
                         // the generic criteria text at the end.
                         if (isFinal && context.u()) {
-                            this.OO((IValue)MatchResult.g);
+                            this.OO(MatchResult.g);
                         } else if (!this.JZ(context.G(EvdeFen.Sql.OperationRank.Where))) {
                             // From here on the text stands as the final filter, so the flag is
                             // cleared to null.
@@ -403,9 +403,9 @@ namespace RssDataProvider {
                 likePattern = this.ReplaceWildcard(likePattern, "_", ".");
                 // Brackets and caret are unescaped again, so they reach the regex as a character
                 // class and its negation.
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"["), "[");
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"]"), "]");
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"^"), "^");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "["), "[");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "]"), "]");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "^"), "^");
                 // Anchored at both ends because LIKE must match the whole value. For example, "a%"
                 // becomes "^a.*$".
                 string result = "^" + likePattern + "$";

@@ -174,12 +174,12 @@ internal sealed class ViewDefinitionHandler : TableMetadataHandler
 
     public string[] GetViewNames() {
       if (_names==null) {return new string[0];}
-      return (string[])_names.ToArray(typeof(string));
+      return _names.ToArray(typeof(string));
     }
 
     public string[] GetViewDefinitions() {
       if (_queries==null) {return new string[0];}
-      return (string[])_queries.ToArray(typeof(string));
+      return _queries.ToArray(typeof(string));
     }
 
     public void AppendText(string s) {

@@ -181,13 +181,13 @@ namespace RssDataProvider
 
 					if (ColumnNames == null)
 					{
-						ColumnNames = new string[((global::ColumnMap) record.CW()).b()];
-						DictionaryCursor names = StringUtil2.JX((global::ColumnMap) record.CW());
+						ColumnNames = new string[record.CW().b()];
+						DictionaryCursor names = StringUtil2.JX(record.CW());
 
 						while (names.Cd())
 						{
 							string columnName = (string) names.CR();
-							int indexno = (int) ((global::ColumnMap) record.CW()).T(columnName);
+							int indexno = (int) record.CW().T(columnName);
 
 							ColumnNames[indexno] = columnName;
 						}
@@ -213,7 +213,7 @@ namespace RssDataProvider
 			{
 				IDisposable dResource;
 
-				dResource = rowIt as IDisposable;
+				dResource = rowIt;
 
 
 				if (!(dResource == null))
