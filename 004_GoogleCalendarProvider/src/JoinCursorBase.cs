@@ -110,7 +110,7 @@ namespace GoogleCalendarProvider
             if (this.joinType == EvdeFen.Sql.JoinType.NONE)
             {
                 if (inner == null)
-                    return (SimpleList<IJoinRow>)null;
+                    return null;
                 SimpleList<IJoinRow> single = new SimpleList<IJoinRow>();
                 single.Add(inner);
                 return single;
@@ -119,7 +119,7 @@ namespace GoogleCalendarProvider
             for (; inner != null; inner = this.NextRow())
             {
                 IJoinRow combined = this.CombineRows(outer, inner);
-                if (this.aliasFilter == null || this.aliasFilter.yA(combined).Equals((object)JoinSentinel.H))
+                if (this.aliasFilter == null || this.aliasFilter.yA(combined).Equals(JoinSentinel.H))
                 {
                     joined.Add(combined);
                     this.MarkMatched(outer, inner);
@@ -278,7 +278,7 @@ namespace GoogleCalendarProvider
             if (joined != null && joined.K() != 0)
             {
                 SimpleList<IJoinRow> chained = new SimpleList<IJoinRow>();
-                chained.v((System.Collections.Generic.ICollection<IJoinRow>)(this.next == null ? joined : this.next.JoinAll(joined)));
+                chained.v(this.next == null ? joined : this.next.JoinAll(joined));
                 return chained;
             }
             return joined;
@@ -302,7 +302,7 @@ namespace GoogleCalendarProvider
                     IJoinRow row = enumerator.get_Current();
                     if (this.LimitReached())
                         break;
-                    IJoinKey key = (IJoinKey)null;
+                    IJoinKey key = null;
                     bool accepted = true;
                     // The nodes past selectCount are walked from last to first. These hold the
                     // sort keys and the filter conditions.
@@ -319,22 +319,22 @@ namespace GoogleCalendarProvider
                             }
                             else
                             {
-                                Check.f((object)value is JoinSentinel);
-                                accepted = force || value.Equals((object)JoinSentinel.H);
+                                Check.f(value is JoinSentinel);
+                                accepted = force || value.Equals(JoinSentinel.H);
                             }
                         }
                     }
                     if (!accepted)
                         continue;
-                    IJoinRow target = (IJoinRow)null;
-                    SimpleList<object[]> pending = (SimpleList<object[]>)null;
+                    IJoinRow target = null;
+                    SimpleList<object[]> pending = null;
                     if (this.orderBuffer != null)
                     {
                         if (key == null)
                         {
-                            IJoinRecord record = (IJoinRecord)new JoinRecord(row.tR(), true, key);
+                            IJoinRecord record = new JoinRecord(row.tR(), true, key);
                             this.orderBuffer.Ay(key, record);
-                            target = (IJoinRow)record;
+                            target = record;
                         }
                         else
                         {
@@ -345,13 +345,13 @@ namespace GoogleCalendarProvider
                             {
                                 if (pending == null)
                                     pending = new SimpleList<object[]>();
-                                IJoinRecord record = (IJoinRecord)new JoinRecord(row.tR(), true, part);
+                                IJoinRecord record = new JoinRecord(row.tR(), true, part);
                                 this.orderBuffer.Ay(part, record);
                                 object[] entry = new object[2];
-                                entry[0] = (object)part;
-                                entry[1] = (object)record;
+                                entry[0] = part;
+                                entry[1] = record;
                                 pending.Add(entry);
-                                target = (IJoinRow)record;
+                                target = record;
                             }
                         }
                         // A row that gave no key part is neither buffered nor counted.
@@ -360,7 +360,7 @@ namespace GoogleCalendarProvider
                     }
                     else
                     {
-                        target = (IJoinRow)new PageRow(row.tR());
+                        target = new PageRow(row.tR());
                         output.Add(target);
                     }
                     if (key != null && pending != null)
@@ -379,7 +379,7 @@ namespace GoogleCalendarProvider
                         finally
                         {
                             if (entries != null)
-                                ((IDisposable)entries).Dispose();
+                                entries.Dispose();
                         }
                     }
                     else
@@ -392,7 +392,7 @@ namespace GoogleCalendarProvider
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
             return output;
         }
@@ -467,10 +467,10 @@ namespace GoogleCalendarProvider
                     this.interrupted = false;
                     do
                     {
-                        SimpleList<IJoinRow> batch = this.FetchJoined((IJoinRow)null, restart);
+                        SimpleList<IJoinRow> batch = this.FetchJoined(null, restart);
                         while (batch != null)
                         {
-                            this.GetResults().v((System.Collections.Generic.ICollection<IJoinRow>)this.ApplyOrdering(batch, false));
+                            this.GetResults().v(this.ApplyOrdering(batch, false));
                             // A non-join cursor stops once the batch size is reached, and any
                             // cursor stops at the row limit. The interrupted flag makes the next
                             // call resume instead of rewind.
@@ -479,14 +479,14 @@ namespace GoogleCalendarProvider
                                 this.interrupted = true;
                                 break;
                             }
-                            batch = this.FetchJoined((IJoinRow)null, false);
+                            batch = this.FetchJoined(null, false);
                         }
                         restart = !this.interrupted;
                     } while (this.chainPaging && !this.IsBatchFull() && !this.LimitReached() && this.CanFetchMore(false));
                     // When nothing else came back, rows that never matched in outer joins are
                     // emitted last.
                     if (this.GetResults().K() == 0)
-                        this.GetResults().v((System.Collections.Generic.ICollection<IJoinRow>)this.ApplyOrdering(this.CollectRemaining(), false));
+                        this.GetResults().v(this.ApplyOrdering(this.CollectRemaining(), false));
                 } while (!this.FlushOrdered(!this.interrupted));
                 this.GroupResults();
             }
@@ -496,12 +496,12 @@ namespace GoogleCalendarProvider
                 try
                 {
                     while (enumerator.MoveNext())
-                        this.GetResults().v((System.Collections.Generic.ICollection<IJoinRow>)this.FetchJoined(enumerator.get_Current(), true));
+                        this.GetResults().v(this.FetchJoined(enumerator.get_Current(), true));
                 }
                 finally
                 {
                     if (enumerator != null)
-                        ((IDisposable)enumerator).Dispose();
+                        enumerator.Dispose();
                 }
             }
             return this.GetResults();
@@ -515,8 +515,8 @@ namespace GoogleCalendarProvider
         public SimpleList<IJoinRow> CollectRemaining()
         {
             SimpleList<IJoinRow> remaining = new SimpleList<IJoinRow>();
-            remaining.v((System.Collections.Generic.ICollection<IJoinRow>)this.CollectUnmatchedOuter());
-            remaining.v((System.Collections.Generic.ICollection<IJoinRow>)this.CollectUnmatchedInner());
+            remaining.v(this.CollectUnmatchedOuter());
+            remaining.v(this.CollectUnmatchedInner());
             SimpleList<IJoinRow> rows = remaining;
             if (this.next != null)
             {
@@ -526,10 +526,10 @@ namespace GoogleCalendarProvider
                     bool more = this.IsJoin() && this.next.CanFetchMore(true);
                     do
                     {
-                        chained.v((System.Collections.Generic.ICollection<IJoinRow>)this.next.JoinAll(rows));
+                        chained.v(this.next.JoinAll(rows));
                     } while (more && this.next.CanFetchMore(false));
                 }
-                chained.v((System.Collections.Generic.ICollection<IJoinRow>)this.next.CollectRemaining());
+                chained.v(this.next.CollectRemaining());
                 rows = chained;
             }
             return rows;
@@ -539,7 +539,7 @@ namespace GoogleCalendarProvider
         {
             for (int i = 0; i < this.columnCount; i++)
             {
-                row.ym(new NullColumnValue((object)null));
+                row.ym(new NullColumnValue(null));
             }
             return this.next == null ? row : this.next.PadRow(row);
         }
@@ -579,12 +579,12 @@ namespace GoogleCalendarProvider
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
             int position = this.selectCount;
             if (this.groupNode != null)
             {
-                this.groups = (JoinGroupMap<JoinKeyValue, IJoinRow>)new JoinResultMap<JoinKeyValue, IJoinRow>();
+                this.groups = new JoinResultMap<JoinKeyValue, IJoinRow>();
                 enumerator = this.groupColumns.L();
                 try
                 {
@@ -597,7 +597,7 @@ namespace GoogleCalendarProvider
                 finally
                 {
                     if (enumerator != null)
-                        ((IDisposable)enumerator).Dispose();
+                        enumerator.Dispose();
                 }
                 this.groupNode.yh(this.plan);
             }
@@ -617,7 +617,7 @@ namespace GoogleCalendarProvider
                 finally
                 {
                     if (enumerator != null)
-                        ((IDisposable)enumerator).Dispose();
+                        enumerator.Dispose();
                 }
                 this.havingNode.yh(this.plan);
             }
@@ -689,7 +689,7 @@ namespace GoogleCalendarProvider
                                 return true;
                             }
                             keys.Add(record.qO());
-                            this.GetResults().Add((IJoinRow)record);
+                            this.GetResults().Add(record);
                             this.DecrementRemaining(false, true);
                         }
                         return complete || this.GetResults().K() > 0;
@@ -719,15 +719,15 @@ namespace GoogleCalendarProvider
                         {
                             IJoinNode node = this.nodes.get_Item(index);
                             if (node.yb())
-                                node.yX((IJoinRow)record);
+                                node.yX(record);
                         }
                         if (this.havingNode == null)
                         {
-                            this.GetResults().Add((IJoinRow)record);
+                            this.GetResults().Add(record);
                             this.DecrementRemaining(false, true);
                             continue;
                         }
-                        if (this.havingNode.yX((IJoinRow)record).Equals((object)JoinSentinel.H))
+                        if (this.havingNode.yX(record).Equals(JoinSentinel.H))
                         {
                             // After the having test passes, its helper columns are removed from
                             // the end of the record, so that only the select and group columns
@@ -738,7 +738,7 @@ namespace GoogleCalendarProvider
                                 record.RemoveAt(index);
                                 --toRemove;
                             }
-                            this.GetResults().Add((IJoinRow)record);
+                            this.GetResults().Add(record);
                             this.DecrementRemaining(false, true);
                         }
                     }
@@ -752,7 +752,7 @@ namespace GoogleCalendarProvider
             }
             finally
             {
-                this.orderBuffer.qR(complete ? (SimpleList<IJoinKey>)null : keys);
+                this.orderBuffer.qR(complete ? null : keys);
             }
         }
 
@@ -773,7 +773,7 @@ namespace GoogleCalendarProvider
                     while (rows.MoveNext())
                     {
                         IJoinRow row = rows.get_Current();
-                        KeyedRowSet groupKey = (KeyedRowSet)(object)this.groupNode.yX(row);
+                        KeyedRowSet groupKey = (KeyedRowSet)this.groupNode.yX(row);
                         int toRemove = this.groupColumns.K();
                         for (int index = row.Count - 1; index >= 0 && toRemove > 0; --index)
                         {
@@ -786,7 +786,7 @@ namespace GoogleCalendarProvider
                 finally
                 {
                     if (rows != null)
-                        ((IDisposable)rows).Dispose();
+                        rows.Dispose();
                 }
                 this.GetResults().Clear();
 
@@ -864,10 +864,10 @@ namespace GoogleCalendarProvider
             // The buffer is restored in finally, so that later reads go through it again even when
             // the scan throws.
             PrefetchBuffer saved = this.prefetchBuffer;
-            this.prefetchBuffer = (PrefetchBuffer)null;
+            this.prefetchBuffer = null;
             try
             {
-                this.RestartScan((IJoinRow)null);
+                this.RestartScan(null);
                 if (saved != null)
                 {
                     this.SetCacheSize(1);
@@ -879,7 +879,7 @@ namespace GoogleCalendarProvider
                     {
                         if (this.matchedInner.ContainsKey(row.tX()))
                             continue;
-                        unmatched.Add(this.CombineRows((IJoinRow)null, row));
+                        unmatched.Add(this.CombineRows(null, row));
                     }
                 } while (saved != null && this.GetRowPosition() > 0);
             }
@@ -887,7 +887,7 @@ namespace GoogleCalendarProvider
             {
                 this.prefetchBuffer = saved;
             }
-            this.matchedInner = (Dictionary<int, object>)null;
+            this.matchedInner = null;
             return unmatched;
         }
 
@@ -902,16 +902,16 @@ namespace GoogleCalendarProvider
                 while (enumerator.MoveNext())
                 {
                     IJoinRow row = enumerator.get_Current();
-                    unmatched.Add(this.CombineRows(row, (IJoinRow)null));
+                    unmatched.Add(this.CombineRows(row, null));
                 }
             }
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
-            this.unmatchedOuter = (RowMap)null;
-            this.matchedOuter = (Dictionary<int, object>)null;
+            this.unmatchedOuter = null;
+            this.matchedOuter = null;
             return unmatched;
         }
 
@@ -922,7 +922,7 @@ namespace GoogleCalendarProvider
 
         public IJoinCursor AsInterface()
         {
-            return (IJoinCursor)this;
+            return this;
         }
 
         public int GetResultCount()
@@ -943,7 +943,7 @@ namespace GoogleCalendarProvider
             this.outerColumnCount = outerColumnCount;
             this.plan.hG(this.rowLimit, this.rowOffset);
             this.OpenCursor();
-            Check.f(!object.ReferenceEquals((object)this.result, (object)null));
+            Check.f(!object.ReferenceEquals(this.result, null));
             this.columns = this.LoadColumns();
             this.columnCount = this.columns.Length;
             this.RegisterColumnAliases();
@@ -985,13 +985,13 @@ namespace GoogleCalendarProvider
         /// </summary>
         private void OpenCursor()
         {
-            if (!object.ReferenceEquals((object)this.result, (object)null))
+            if (!object.ReferenceEquals(this.result, null))
                 this.ResetCursor(false);
             int mode = this.plan.tE().qF();
             if (!ExecutionModes.v(mode))
                 mode = this.UsesJoinMode() ? 16 : 0;
             TResult opened = this.OpenResult(this.plan, this.table, this.outerColumns, mode);
-            this.justOpened = !object.ReferenceEquals((object)opened, (object)null);
+            this.justOpened = !object.ReferenceEquals(opened, null);
             this.result = opened;
         }
 
@@ -1014,7 +1014,7 @@ namespace GoogleCalendarProvider
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
         }
 
@@ -1026,7 +1026,7 @@ namespace GoogleCalendarProvider
         {
             rest.Clear();
             if (source.K() <= 0)
-                return (IJoinNode)null;
+                return null;
             for (int index = 1; index < source.K(); ++index)
                 rest.Add(source.yO(index));
             return source.yO(0);
@@ -1075,7 +1075,7 @@ namespace GoogleCalendarProvider
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
         }
 
@@ -1106,7 +1106,7 @@ namespace GoogleCalendarProvider
                     }
                 }
             }
-            SimpleList<IJoinRow> rows = this.JoinAll((SimpleList<IJoinRow>)null);
+            SimpleList<IJoinRow> rows = this.JoinAll(null);
             // When the offset consumes a whole batch, the next batch is fetched through recursion,
             // which continues the scan without resetting the limit.
             while (skip > 0 && rows != null && rows.K() > 0)
@@ -1175,13 +1175,13 @@ namespace GoogleCalendarProvider
                 buffer.Clear();
             else
                 buffer = new PrefetchBuffer(this.joinMap, this.columns, this.outerColumns);
-            this.prefetchBuffer = (PrefetchBuffer)null;
+            this.prefetchBuffer = null;
             int available = -1;
             int pages = this.CurrentCacheSize();
             bool paging = this.SupportsPaging();
             if (fromStart)
             {
-                this.RestartScan((IJoinRow)null);
+                this.RestartScan(null);
                 available = this.GetRowCount();
             }
             else
@@ -1314,7 +1314,7 @@ namespace GoogleCalendarProvider
             finally
             {
                 if (enumerator != null)
-                    ((IDisposable)enumerator).Dispose();
+                    enumerator.Dispose();
             }
         }
 
@@ -1335,7 +1335,7 @@ namespace GoogleCalendarProvider
                 finally
                 {
                     if (enumerator != null)
-                        ((IDisposable)enumerator).Dispose();
+                        enumerator.Dispose();
                 }
             }
             else
