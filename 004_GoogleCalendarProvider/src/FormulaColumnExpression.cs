@@ -7,7 +7,7 @@ namespace GoogleCalendarProvider {
 		public FormulaColumnExpression(SqlFormulaColumn c, IJoinNode colDef, SqlTable t) : base(c, colDef, t) {
 		}
 		
-		protected FormulaColumnExpression(FormulaColumnExpression c) : base((IColumnNode)c) {
+		protected FormulaColumnExpression(FormulaColumnExpression c) : base(c) {
 		}
 		
 		protected override IColumnNodeCopy CreateCopy() {
@@ -91,7 +91,7 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 		}
@@ -106,7 +106,7 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 			// The base state is copied after the cloned children are added.
@@ -471,11 +471,11 @@ namespace GoogleCalendarProvider {
 				criteria = (SqlCriteria)(u);
 				bool skip = (!IsRowCountAggregate(criteria.GetLeft()) || !IsIntegerConstant(criteria.GetRight(), false));
 				if(!skip) {
-					result = new SqlCriteria((SqlExpression)(new SqlGeneralColumn(GetCountColumn().GetAlias())), criteria.GetOperator(), criteria.GetRight());
+					result = new SqlCriteria(new SqlGeneralColumn(GetCountColumn().GetAlias()), criteria.GetOperator(), criteria.GetRight());
 				} else {
 					skip = (!IsRowCountAggregate(criteria.GetRight()) || !IsIntegerConstant(criteria.GetLeft(), false));
 					if(!skip) {
-						result = new SqlCriteria(criteria.GetLeft(), criteria.GetOperator(), (SqlExpression)(new SqlGeneralColumn(GetCountColumn().GetAlias())));
+						result = new SqlCriteria(criteria.GetLeft(), criteria.GetOperator(), new SqlGeneralColumn(GetCountColumn().GetAlias()));
 					} else {
 						result = null;
 					}
@@ -517,7 +517,7 @@ namespace GoogleCalendarProvider {
 				return null;
 			}
 			SqlSelectStatement inner = (SqlSelectStatement)(statement.Clone());
-			SqlTable innerTable = new SqlTable((SqlQueryStatement)(inner), statement.GetTableName(), statement.GetTable().GetAlias());
+			SqlTable innerTable = new SqlTable(inner, statement.GetTableName(), statement.GetTable().GetAlias());
 			SqlCollection<SqlColumn> outerColumns = new SqlCollection<SqlColumn>();
 			foreach (SqlColumn column in statement.GetColumns()) {
 				// Every output column reads the same count alias but keeps its own alias. This is
@@ -628,7 +628,7 @@ namespace GoogleCalendarProvider {
 					partitionQuery.SetColumns(partitionColumns);
 					partitionQuery.SetGroupByClause(partition, false);
 					partitionQuery.SetOrderBy(new SqlCollection<SqlOrderSpec>());
-					SqlTable partitionTable = new SqlTable((SqlQueryStatement)(partitionQuery), tableName, tableName);
+					SqlTable partitionTable = new SqlTable(partitionQuery, tableName, tableName);
 					// Columns are matched by reference, not by name. This keeps two windowed
 					// columns with equal text in their own slots. The replacement goes back at the
 					// same index, so the select-list order is unchanged.
@@ -651,7 +651,7 @@ namespace GoogleCalendarProvider {
 						SqlColumn outerColumn = (SqlColumn)expression.Clone();
 						SqlColumn innerColumn = (SqlColumn)expression.Clone();
 						partitionColumns.Add(innerColumn);
-						criteria.Add(new SqlCriteria((SqlExpression)(outerColumn), ComparisonType.EQUAL, (SqlExpression)(new SqlGeneralColumn(partitionTable, outerColumn.GetAlias()))));
+						criteria.Add(new SqlCriteria(outerColumn, ComparisonType.EQUAL, new SqlGeneralColumn(partitionTable, outerColumn.GetAlias())));
 					}
 					// Several equalities are folded left into one criteria tree, first with
 					// second, then that result with the third, and so on.
@@ -659,7 +659,7 @@ namespace GoogleCalendarProvider {
 					if (criteria.K() > 0) {
 						condition = criteria.yO(0);
 						for (int i = 1; i < criteria.K(); i++) {
-							condition = new SqlCriteria((SqlExpression)(condition), ComparisonType.EQUAL, (SqlExpression)(criteria.yO(i)));
+							condition = new SqlCriteria(condition, ComparisonType.EQUAL, criteria.yO(i));
 						}
 					}
 					partitionTables.Add(partitionTable);
@@ -667,7 +667,7 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 			// Partition tables are chained from last to first, so each SqlJoin wraps the join
