@@ -263,7 +263,7 @@ namespace GoogleCalendarProvider {
         // null Hint is stored as "".
         bool q = l.Value == null || h.ContainsKey(l.Value);
         if (!q) {
-          h.H((object)l.Value, (object)(l.Hint == null ? "" : l.Hint));
+          h.H(l.Value, l.Hint == null ? "" : l.Hint);
         }
       }
 
@@ -770,7 +770,7 @@ namespace GoogleCalendarProvider {
             } finally {
               y = z == null;
               if (!y) {
-                ((IDisposable)z).Dispose();
+                z.Dispose();
               }
             }
           } else {
@@ -793,7 +793,7 @@ namespace GoogleCalendarProvider {
             } finally {
               y = z == null;
               if (!y) {
-                ((IDisposable)z).Dispose();
+                z.Dispose();
               }
             }
           }
@@ -1217,7 +1217,7 @@ namespace GoogleCalendarProvider {
       }
 
       // Views are searched only when m is set. A name found in neither tables nor views throws.
-      af = ((ColumnCollection<TableInfo>)s).ContainsName(l) || m && ((ColumnCollection<TableInfo>)y).ContainsName(l);
+      af = s.ContainsName(l) || m && y.ContainsName(l);
       object[] ag;
       if (!af) {
         string ao = "ListTables";
@@ -1228,7 +1228,7 @@ namespace GoogleCalendarProvider {
       }
 
       // If the name is in both the table list and the view list, it throws as ambiguous.
-      af = !((ColumnCollection<TableInfo>)s).ContainsName(l) || !((ColumnCollection<TableInfo>)y).ContainsName(l);
+      af = !s.ContainsName(l) || !y.ContainsName(l);
       if (!af) {
         string @as = "ListTables";
         string av = "Only one table was requested, yet information for multiple tables was returned when searching for {0}";
@@ -1237,7 +1237,7 @@ namespace GoogleCalendarProvider {
         throw MessageFormatter2.T(@as, av, ag);
       }
 
-      af = !((ColumnCollection<TableInfo>)s).ContainsName(l);
+      af = !s.ContainsName(l);
       if (!af) {
         ac = s.N(l);
       } else {
@@ -1730,7 +1730,7 @@ namespace GoogleCalendarProvider {
       // non-empty value.
       bool s = !ConnectionStringUtil.WF(b.GetExtraInfo(l), false) || ConnectionStringUtil.md(q);
       if (!s) {
-        k.H((object)m.ToLower(), (object)h.bb(m));
+        k.H(m.ToLower(), h.bb(m));
       }
     }
 
@@ -1744,7 +1744,7 @@ namespace GoogleCalendarProvider {
         string s = (string)q.bi();
         string y = (string)h.M(s);
         m.H(k, y);
-        b.H((object)s.ToLower(), (object)k);
+        b.H(s.ToLower(), k);
         k++;
       }
 
@@ -1759,7 +1759,7 @@ namespace GoogleCalendarProvider {
     public static void CopyDictionaryToList(ObjectDictionary b, CallbackList h, ObjectDictionary k) {
       // Pads the list with nulls up to b's count, but only when there is something to copy.
       for (; b.U() > h.v() && k.U() > 0; ) {
-        h.Add((object)null);
+        h.Add(null);
       }
 
       NodeEnumerator l = k.H();
@@ -1897,7 +1897,7 @@ namespace GoogleCalendarProvider {
           }
 
           ao = ConnectionStringUtil.my(af.BuildTable(new SqlTable(y, z, ap)));
-          ac.H(ao, (object)s.Hint);
+          ac.H(ao, s.Hint);
         }
       }
 
@@ -1912,7 +1912,7 @@ namespace GoogleCalendarProvider {
 
       @as = ap1;
       if (!@as) {
-        ao1 = ConnectionStringUtil.my(af.BuildTable(new SqlTable((string)null, k, l)));
+        ao1 = ConnectionStringUtil.my(af.BuildTable(new SqlTable(null, k, l)));
         @as = !(ac.ContainsKey(ao1));
         if (!@as) {
           ap1 = true;
