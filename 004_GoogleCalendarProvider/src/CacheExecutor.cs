@@ -251,7 +251,7 @@ namespace GoogleCalendarProvider
 				SqlCacheStatement cacheStatement = awf.GetCache();
 				if (cacheStatement == null)
 				{
-					cacheStatement = new SqlCacheStatement((Dialect)null);
+					cacheStatement = new SqlCacheStatement(null);
 				}
 
 				SqlStatement statement = cacheStatement.GetCacheStatement();
@@ -458,7 +458,7 @@ namespace GoogleCalendarProvider
 
 			var alterTableAction = new ReNameTableAction (new SqlTable (NEW_NAME));
 
-			var alterStatement = new SqlAlterTableStatement ((Dialect)null);
+			var alterStatement = new SqlAlterTableStatement (null);
 			alterStatement.SetAlterTableAction (alterTableAction);
 			alterStatement.SetTable (ORIGINAL_TABLE);
 
@@ -466,7 +466,7 @@ namespace GoogleCalendarProvider
 			builder.SetStatement(alterStatement);
 			String query = builder.Build();
 
-			SQLQuery renameQuery = new SQLQuery(SqlParser.Parse(query), 1, null, (String) null);
+			SQLQuery renameQuery = new SQLQuery(SqlParser.Parse(query), 1, null, null);
 
 			if (awe != null)
 			{
@@ -750,7 +750,7 @@ namespace GoogleCalendarProvider
 				{
 					String pattern = null;
 
-					SQLQuery check = new SQLQuery(SqlParser.Parse("SELECT [VALUE] FROM [SYS_SQLINFO] WHERE [NAME] = 'IDENTIFIER_PATTERN'"), 1, null, (String) null);
+					SQLQuery check = new SQLQuery(SqlParser.Parse("SELECT [VALUE] FROM [SYS_SQLINFO] WHERE [NAME] = 'IDENTIFIER_PATTERN'"), 1, null, null);
 					IResultSet rs = null;
 					try
 					{
@@ -799,7 +799,7 @@ namespace GoogleCalendarProvider
 
 		private static ResultSetWriter CreateResultSet(WriteResult writeResult, ConnectionHandle props)
 		{
-			SqlStatement statement = new SqlSelectStatement((Dialect)null);
+			SqlStatement statement = new SqlSelectStatement(null);
 
 			SqlCollection<SqlColumn> columns = new SqlCollection<SqlColumn>();
 			columns.Add(CreateSelectColumn("LAST_RECORD_MAX_TIME", 6, 0));
@@ -819,7 +819,7 @@ namespace GoogleCalendarProvider
 			}
 			import.Add(row);
 
-			ResultSetWriter viewer = new ResultSetWriter(statement, (IProviderHost) props, (SqlExecutor) null);
+			ResultSetWriter viewer = new ResultSetWriter(statement, props, null);
 			viewer.g(import);
 			viewer.M(writeResult.bpl);
 			viewer.L(false);
@@ -1019,7 +1019,7 @@ namespace GoogleCalendarProvider
 			var enumerator = sequence.L();
 			while (enumerator.MoveNext())
 			{
-				ResultTransform transformer = (ResultTransform)enumerator.Current;
+				ResultTransform transformer = enumerator.Current;
 				transformer.hu(useArgs);
 
 				if (useArgs.TransformedColumns != null)

@@ -493,7 +493,7 @@ namespace GoogleCalendarProvider
             // we need to generate now...
             pdtMap = this.Connection.GetColumnMap(command.GetStatement());
             if (command.GetSelect() != null && command.GetSelect().IsAsteriskQuery()) {
-              resultQuery = AsteriskExpander.Expand(command, pdtMap, (SqlExecutor)null);
+              resultQuery = AsteriskExpander.Expand(command, pdtMap, null);
             }
             else if (command.GetGetDeleted() != null) {
               TextBuffer sb = new TextBuffer();
@@ -526,7 +526,7 @@ namespace GoogleCalendarProvider
 
           // Gets the definitions for all the columns.
           MetadataQuery metaq = new MetadataQuery(this.Connection);
-          metaq.Prepare(command, (KeyedRows<string, ColumnInfoCollection>)null);
+          metaq.Prepare(command, null);
           pdMessage = new ColumnResolver(this.Connection, metaq, table.GetCatalog(), 
                                               table.GetSchema(), table.GetName(), 
                                               pdtMap);
@@ -555,7 +555,7 @@ namespace GoogleCalendarProvider
         bool joinqry = (command.GetStatement() != null) &&
                      (command.GetStatement().IsJoinQuery());
 
-        ResultSetWriter rsq = new ResultSetWriter(resultQuery.GetStatement(), (IProviderHost)this.Connection, (SqlExecutor)null);
+        ResultSetWriter rsq = new ResultSetWriter(resultQuery.GetStatement(), this.Connection, null);
         rsq.SetRows(columns);
         rsq.SetSource(qForCache);
         // -1 tells the writer that the affected-row count is unknown.
@@ -575,7 +575,7 @@ namespace GoogleCalendarProvider
 
         // Each row whose Success value is the boolean true counts as one affected row. Other
         // values, including null, are not counted.
-        int successIndex = metadata.FindColumnIndex("Success", (string)null);
+        int successIndex = metadata.FindColumnIndex("Success", null);
         int rowsAffected = 0;
         while (errorInfoSet.Next())
         {
@@ -585,7 +585,7 @@ namespace GoogleCalendarProvider
                 rowsAffected++;
             }
         }
-        return new EmptyResultSet((SimpleList<HttpHeaderSet>)null, rowsAffected);
+        return new EmptyResultSet(null, rowsAffected);
       }
       else {
         // Other statements return an empty result that carries the columns, if there are any, and
@@ -664,7 +664,7 @@ namespace GoogleCalendarProvider
           if (command.GetSelect() != null) {
             pdtMap = this.Connection.GetColumnMap(command.GetStatement());
             if ((command.GetSelect().IsAsteriskQuery())) {
-              standardQuery = AsteriskExpander.Expand(command, pdtMap, (SqlExecutor)null).GetSelect();
+              standardQuery = AsteriskExpander.Expand(command, pdtMap, null).GetSelect();
             }
             else {
               standardQuery = command.GetSelect();
@@ -718,7 +718,7 @@ namespace GoogleCalendarProvider
           if ((standardQuery != null)) {
             // Gets the definitions for all the columns.
             MetadataQuery metaq = new MetadataQuery(this.Connection);
-            metaq.Prepare(command, (KeyedRows<string, ColumnInfoCollection>)null);
+            metaq.Prepare(command, null);
             pdMessage = new ColumnResolver(this.Connection, metaq, updateTarget.GetCatalog(), 
                                                   updateTarget.GetSchema(), 
                                                   updateTarget.GetName(), pdtMap);
@@ -742,7 +742,7 @@ namespace GoogleCalendarProvider
 
         // new-style
         ResultSetWriter xx;
-        xx = new ResultSetWriter((SqlStatement)standardQuery, (IProviderHost)this.Connection, (SqlExecutor)null);
+        xx = new ResultSetWriter(standardQuery, this.Connection, null);
         xx.SetRows(columns);
         xx.SetSource(qForCache);
         xx.SetAffectedRows(affectedCount);
@@ -789,8 +789,8 @@ namespace GoogleCalendarProvider
         IResultSet errorInfoSet = stackedRs.GetResult("LastResultInfo");
         ColumnInfoCollection metadata = new ColumnInfoCollection(errorInfoSet.GetMetadata());
 
-        int successIndex = metadata.FindColumnIndex("Success", (string)null);
-        int affectedIndex = metadata.FindColumnIndex("AffectedRows", (string)null);
+        int successIndex = metadata.FindColumnIndex("Success", null);
+        int affectedIndex = metadata.FindColumnIndex("AffectedRows", null);
 
         int rowsAffected = 0;
         while (errorInfoSet.Next())

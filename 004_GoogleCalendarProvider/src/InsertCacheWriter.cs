@@ -50,7 +50,7 @@ namespace GoogleCalendarProvider {
             for (int i = 0; i < columns.Length; i++)
                 insertColumns.Add(new SqlGeneralColumn(columns[i].GetColumnAlias(), new SqlValueExpression(string.Concat("@p", (i + 1)))));
 
-            SqlInsertStatement insert = new SqlInsertStatement((Dialect)null);
+            SqlInsertStatement insert = new SqlInsertStatement(null);
             insert.SetTable(table);
             insert.SetColumns(insertColumns);
             string statement = Session.hy(insert);
