@@ -57,7 +57,7 @@ namespace GoogleCalendarProvider {
 					url = url + "?pageToken=" + array[1];
 				}
 				this.dqz.st("url", url);
-				this.b.lA(new PagedRequestExecutor(), this.dqz, (IResultHandler)this);
+				this.b.lA(new PagedRequestExecutor(), this.dqz, this);
 				flag = !ConnectionStringUtil.md(this.nextPageToken);
 				flag2 = flag;
 			}

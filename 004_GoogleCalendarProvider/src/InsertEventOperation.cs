@@ -19,7 +19,7 @@ namespace GoogleCalendarProvider {
 			if (!flag) {
 				this.dqz.st("repeatElementXPath", "/json");
 			}
-			this.b.lA(new PagedRequestExecutor(), this.dqz, (IResultHandler)this);
+			this.b.lA(new PagedRequestExecutor(), this.dqz, this);
 			bool flag2 = this.results.c() > 0;
 			if (flag2) {
 				this.b.dW().bO(null);

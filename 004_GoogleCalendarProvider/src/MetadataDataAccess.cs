@@ -2598,7 +2598,7 @@ namespace GoogleCalendarProvider
             {
                 if (enumerator != null)
                 {
-                    ((IDisposable) enumerator).Dispose();
+                    enumerator.Dispose();
                 }
             }
 

@@ -53,7 +53,7 @@ namespace GoogleCalendarProvider {
 			}
 			this.ApplyAuthSettings(this.dqz);
 			try {
-				context.lA(executor, this.dqz, (IResultHandler)this);
+				context.lA(executor, this.dqz, this);
 			}
 			catch (KeywordException ex)
             {

@@ -73,11 +73,11 @@ namespace GoogleCalendarProvider
         {
             if (!StringHelper.e(users))
             {
-                userExpression = new ValueExpression(users, (ParseNode)null);
+                userExpression = new ValueExpression(users, null);
             }
             if (!StringHelper.e(roles))
             {
-                roleExpression = new ValueExpression(roles, (ParseNode)null);
+                roleExpression = new ValueExpression(roles, null);
             }
             basePath = path;
         }
