@@ -1350,12 +1350,12 @@ namespace GoogleCalendarProvider
         private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
             HttpHeaderSet row = RowFactory.Y();
-            row.st("Id", stat.o);
-            row.st("ConnectionId", stat.E);
-            row.st("Sql", stat.Q);
-            row.st("IsRunning", stat.B ? "true" : "false");
-            row.st("StartTime", stat.D == null ? null : stat.D.sd("yyyy-MM-dd HH:mm:ss"));
-            row.st("AffectedRows", stat.C + "");
+            row.st("Id", stat.Id);
+            row.st("ConnectionId", stat.ConnectionId);
+            row.st("Sql", stat.Sql);
+            row.st("IsRunning", stat.IsRunning ? "true" : "false");
+            row.st("StartTime", stat.StartTime == null ? null : stat.StartTime.sd("yyyy-MM-dd HH:mm:ss"));
+            row.st("AffectedRows", stat.AffectedRows + "");
             return row;
         }
 

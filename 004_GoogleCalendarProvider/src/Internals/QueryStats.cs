@@ -3,16 +3,16 @@ using System.Collections.Generic;
 
 namespace GoogleCalendarProvider {
 	/// <summary>
-	/// One query a connection ran or runs (sys_querystats): its id (o), connection id (E), SQL
-	/// (Q), whether it still runs (B), its start (D) and the rows it affected (C).
+	/// One query a connection ran or runs (sys_querystats): its id, connection id, SQL, whether it
+	/// still runs, its start and the rows it affected.
 	/// </summary>
 	internal sealed class QueryStatEntry {
-		public string o;
-		public string E;
-		public string Q;
-		public bool B;
-		public TimeStamp D;
-		public long C;
+		public string Id;
+		public string ConnectionId;
+		public string Sql;
+		public bool IsRunning;
+		public TimeStamp StartTime;
+		public long AffectedRows;
 	}
 
 	/// <summary>
@@ -26,11 +26,11 @@ namespace GoogleCalendarProvider {
 		public static QueryStatEntry Start(string connectionId, string sql) {
 			QueryStatEntry q = new QueryStatEntry();
 			lock (queries) {
-				q.o = (++lastId).ToString();
-				q.E = connectionId;
-				q.Q = sql;
-				q.B = true;
-				q.D = new TimeStamp(DateTime.Now);
+				q.Id = (++lastId).ToString();
+				q.ConnectionId = connectionId;
+				q.Sql = sql;
+				q.IsRunning = true;
+				q.StartTime = new TimeStamp(DateTime.Now);
 				queries.Add(q);
 			}
 			return q;
@@ -38,8 +38,8 @@ namespace GoogleCalendarProvider {
 
 		public static void End(QueryStatEntry query, long affectedRows) {
 			lock (queries) {
-				query.B = false;
-				query.C = affectedRows;
+				query.IsRunning = false;
+				query.AffectedRows = affectedRows;
 			}
 		}
 
@@ -51,7 +51,7 @@ namespace GoogleCalendarProvider {
 
 		public static QueryStatEntry[] g(string connectionId, string queryId) {
 			lock (queries) {
-				return queries.FindAll(q => (connectionId == null || q.E == connectionId) && (queryId == null || q.o == queryId)).ToArray();
+				return queries.FindAll(q => (connectionId == null || q.ConnectionId == connectionId) && (queryId == null || q.Id == queryId)).ToArray();
 			}
 		}
 	}
