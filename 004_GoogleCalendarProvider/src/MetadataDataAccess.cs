@@ -205,7 +205,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
             if (parser.GetSelect() == null)
             {
-                throw MetadataErrors.w(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
@@ -705,7 +705,7 @@ namespace GoogleCalendarProvider
                     ColumnInfoCollection metadata;
                     try
                     {
-                        resultSet = executor.J("LastResultInfo");
+                        resultSet = executor.ReadTable("LastResultInfo");
                         metadata = new ColumnInfoCollection(resultSet.GetMetadata());
                     }
                     catch (Exception)
@@ -1049,7 +1049,7 @@ namespace GoogleCalendarProvider
                 // type code.
                 if (ConnectionStringUtil.md(dataTypeName))
                 {
-                    dataTypeName = DataTypeNames.L(dataType);
+                    dataTypeName = DataTypeNames.GetName(dataType);
                 }
 
                 row.st("DataTypeName", dataTypeName);
@@ -2072,7 +2072,7 @@ namespace GoogleCalendarProvider
         }
 
         /// <summary>
-        /// Supports only LIKE and =, both through StringHelper2.f and LikeMatcher.Q. Any other operator, or
+        /// Supports only LIKE and =, both through StringHelper2.f and LikeMatcher.IsMatch. Any other operator, or
         /// a null cell, drops the row.
         /// </summary>
         private static SimpleList<HttpHeaderSet> FilterRows(string columnName, string comparison, string value, SimpleList<HttpHeaderSet> rows)
@@ -2092,7 +2092,7 @@ namespace GoogleCalendarProvider
                     bool matched = false;
                     if (StringHelper2.f(comparison, "LIKE"))
                     {
-                        matched = LikeMatcher.Q(cell, ConnectionStringUtil.mE(value));
+                        matched = LikeMatcher.IsMatch(cell, ConnectionStringUtil.mE(value));
                     }
                     else if (comparison.Equals("="))
                     {
@@ -2545,7 +2545,7 @@ namespace GoogleCalendarProvider
                     EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw MetadataErrors.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
                     }
 
                     values[i] = parameter.GetValueAsString();
@@ -2626,7 +2626,7 @@ namespace GoogleCalendarProvider
                 EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName());
                 if (parameter == null)
                 {
-                    throw MetadataErrors.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
                 }
 
                 return parameter.GetValueAsString();

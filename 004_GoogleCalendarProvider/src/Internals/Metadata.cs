@@ -14,9 +14,9 @@ namespace GoogleCalendarProvider {
 		public ODataProvider.StringDictionary<object, object> GetExecutionTips() { return new ODataProvider.StringDictionary<object, object>(); }
 	}
 
-	/// <summary>Makes the metadata's errors: w gives the provider error of a code.</summary>
+	/// <summary>Makes the metadata's errors: Create gives the provider error of a code.</summary>
 	internal static class MetadataErrors {
-		public static Exception w(int code, string message) { return ExceptionMapper.Create(code, message); }
+		public static Exception Create(int code, string message) { return ExceptionMapper.Create(code, message); }
 	}
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
@@ -25,14 +25,14 @@ namespace GoogleCalendarProvider {
 		public static HttpHeaderSet CreateRow() { return Y(); }
 	}
 
-	/// <summary>The type name of an engine data type (L).</summary>
+	/// <summary>The type name of an engine data type.</summary>
 	internal static class DataTypeNames {
-		public static string L(int dataType) { return ColumnFilter.a(dataType); }
+		public static string GetName(int dataType) { return ColumnFilter.a(dataType); }
 	}
 
-	/// <summary>Matches a value against a LIKE pattern (Q).</summary>
+	/// <summary>Matches a value against a LIKE pattern.</summary>
 	internal static class LikeMatcher {
-		public static bool Q(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
+		public static bool IsMatch(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
 	}
 
 	/// <summary>How tables are listed: expand catalogs and schemas (M), include hidden ones (d), sort (N).</summary>
@@ -144,11 +144,11 @@ namespace GoogleCalendarProvider {
 		}
 	}
 
-	/// <summary>Runs a query for the metadata: J gives the result of reading a whole table.</summary>
+	/// <summary>Runs a query for the metadata: ReadTable gives the result of reading a whole table.</summary>
 	internal sealed class MetadataQueryRunner {
 		private readonly NativeConnection2 connection;
 		public MetadataQueryRunner(NativeConnection2 connection) { this.connection = connection; }
-		public IResultSet J(string table) {
+		public IResultSet ReadTable(string table) {
 			return connection.GetDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
 		}
 	}
