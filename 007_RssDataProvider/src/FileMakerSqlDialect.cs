@@ -106,7 +106,7 @@ namespace RssDataProvider
 					Type fieldType = reader.GetFieldType(index);
 					// If the field type cannot be read or mapped, the column falls back to type
 					// code 1.
-					dataType = DataTypeMapper.r(fieldType);
+					dataType = DataTypeMapper.GetDataType(fieldType);
 				} catch(Exception) {
 					dataType = 1;
 				}

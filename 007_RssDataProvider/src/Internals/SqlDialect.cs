@@ -72,10 +72,10 @@ namespace RssDataProvider
         public string mg() { return name; }
     }
 
-    /// <summary>The data type code of a .NET type (r).</summary>
+    /// <summary>The data type code of a .NET type.</summary>
     internal static class DataTypeMapper
     {
-        public static int r(Type type)
+        public static int GetDataType(Type type)
         {
             if (type == typeof(string) || type == typeof(char) || type == typeof(Guid)) return ColumnInfo.DATA_TYPE_VARCHAR;
             if (type == typeof(bool)) return ColumnInfo.DATA_TYPE_BOOLEAN;
@@ -221,7 +221,7 @@ namespace RssDataProvider
             {
                 SqlTable table = statement != null ? gC(statement, i) : null;
                 string name = reader.GetName(i);
-                metaInfos.Add(new MetaInfo(-1, table == null ? "" : table.GetCatalog(), table == null ? "" : table.GetSchema(), table == null ? null : table.GetName(), table == null ? null : table.GetName(), name, name, DataTypeMapper.r(reader.GetFieldType(i)), 0, 2000, 0, 0, false, false, false, true, true, false, false, null, null, null));
+                metaInfos.Add(new MetaInfo(-1, table == null ? "" : table.GetCatalog(), table == null ? "" : table.GetSchema(), table == null ? null : table.GetName(), table == null ? null : table.GetName(), name, name, DataTypeMapper.GetDataType(reader.GetFieldType(i)), 0, 2000, 0, 0, false, false, false, true, true, false, false, null, null, null));
             }
             return metaInfos;
         }
