@@ -565,9 +565,9 @@ namespace GoogleCalendarProvider
         private SimpleList<HttpHeaderSet> ListTables(string catalogName, string schemaName, string tableName, string[] tableTypes, SimpleList<ExtraColumnMapping> mappings)
         {
             TableListOptions options = new TableListOptions();
-            options.M = connection.Rj(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
-            options.d = false;
-            options.N = ProviderConfig.OptionsBuilder.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
+            options.ExpandCatalogSchemas = connection.Rj(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
+            options.IncludeHidden = false;
+            options.Sort = ProviderConfig.OptionsBuilder.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
             TableCollection tables;
             try
             {
@@ -960,12 +960,12 @@ namespace GoogleCalendarProvider
             else
             {
                 ColumnListOptions options = new ColumnListOptions();
-                options.L = true;
-                options.D = false;
-                options.A = true;
+                options.PseudoColumns = true;
+                options.IncludeHidden = false;
+                options.ResolveTypes = true;
                 if (connection.Rk("ShowAPICallColumn", false))
                 {
-                    options.E = true;
+                    options.ApiCallColumn = true;
                 }
 
                 try

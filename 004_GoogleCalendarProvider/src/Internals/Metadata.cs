@@ -35,19 +35,19 @@ namespace GoogleCalendarProvider {
 		public static bool IsMatch(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
 	}
 
-	/// <summary>How tables are listed: expand catalogs and schemas (M), include hidden ones (d), sort (N).</summary>
+	/// <summary>How tables are listed: expand catalogs and schemas, include hidden ones, sort.</summary>
 	internal sealed class TableListOptions {
-		public bool M;
-		public bool d;
-		public bool N;
+		public bool ExpandCatalogSchemas;
+		public bool IncludeHidden;
+		public bool Sort;
 	}
 
-	/// <summary>How columns are listed: with pseudo columns (L), hidden ones (D), resolved types (A), the API call column (E).</summary>
+	/// <summary>How columns are listed: with pseudo columns, hidden ones, resolved types, the API call column.</summary>
 	internal sealed class ColumnListOptions {
-		public bool L;
-		public bool D;
-		public bool A;
-		public bool E;
+		public bool PseudoColumns;
+		public bool IncludeHidden;
+		public bool ResolveTypes;
+		public bool ApiCallColumn;
 	}
 
 	/// <summary>A list of metadata items whose string fields can be filtered by name (p).</summary>

@@ -141,17 +141,17 @@ namespace GoogleCalendarProvider {
 			TableCollection tables = new TableCollection();
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
-			if (!options.d) tables.RemoveMatching(1001, "");
-			if (options.N) tables.Sort();
+			if (!options.IncludeHidden) tables.RemoveMatching(1001, "");
+			if (options.Sort) tables.Sort();
 			return tables;
 		}
 
 		public TableCollection i(string catalog, string schema, string table, string[] types, TableListOptions options) { return T(catalog, schema, table, types, options); }
 
-		/// <summary>A table's columns, without hidden ones unless asked (options.D).</summary>
+		/// <summary>A table's columns, without hidden ones unless asked (options.IncludeHidden).</summary>
 		public ColumnInfo[] c(string catalog, string schema, string table, ColumnListOptions options) {
 			ColumnInfoCollection columns = new ColumnInfoCollection(GetColumns(catalog, schema, table));
-			if (!options.D) columns.RemoveMatching(1001, "");
+			if (!options.IncludeHidden) columns.RemoveMatching(1001, "");
 			return columns.ToArray();
 		}
 
