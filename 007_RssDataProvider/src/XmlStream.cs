@@ -621,7 +621,7 @@ namespace RssDataProvider
 				}
 				else
 				{
-					background.X(sink);
+					background.Push(sink);
 				}
 			}
 		}

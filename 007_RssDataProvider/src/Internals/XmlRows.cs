@@ -95,7 +95,7 @@ namespace RssDataProvider
     {
         private readonly object gate = new object();
 
-        public void X(ConfigSource sink)
+        public void Push(ConfigSource sink)
         {
             lock (gate)
             {
