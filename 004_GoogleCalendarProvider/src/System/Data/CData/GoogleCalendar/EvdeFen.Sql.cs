@@ -174,8 +174,7 @@ namespace System.Data.CData.GoogleCalendar
             /// </summary>
             protected override string GetKeyForItem(GoogleCalendarParameter item)
             {
-                string r = item.ParameterName;
-                return r;
+                return item.ParameterName;
             }
         }
 
@@ -190,8 +189,7 @@ namespace System.Data.CData.GoogleCalendar
             _parameters.Add(parameter);
 
             // returns index of new parameter
-            int index = Count - 1;
-            return index;
+            return Count - 1;
         }
 
         new public GoogleCalendarParameter Add(string name) { var y = new GoogleCalendarParameter(name, null); Add(y); return y; }
@@ -271,22 +269,19 @@ namespace System.Data.CData.GoogleCalendar
         public override IEnumerator GetEnumerator()
         {
             // gets an enumerator that can iterate through collection
-            IEnumerator result = _parameters.GetEnumerator();
-            return result;
+            return _parameters.GetEnumerator();
         }
 
         protected override DbParameter GetParameter(string parameterName)
         {
             // gets a reference to the wrapped ADO.NET Parameter
-            DbParameter result = _parameters[parameterName];
-            return result;
+            return _parameters[parameterName];
         }
 
         protected override DbParameter GetParameter(int index)
         {
             // gets a reference to the wrapped ADO.NET Parameter
-            DbParameter result = _parameters[index];
-            return result;
+            return _parameters[index];
         }
 
         /// <summary>
@@ -310,8 +305,7 @@ namespace System.Data.CData.GoogleCalendar
         public override int IndexOf(object value)
         {
             // returns index of parameter
-            int result = _parameters.IndexOf((GoogleCalendarParameter)value);
-            return result;
+            return _parameters.IndexOf((GoogleCalendarParameter)value);
         }
 
         public override void Insert(int index, object value)
@@ -383,8 +377,7 @@ namespace System.Data.CData.GoogleCalendar
 
 		public override System.Data.Common.DbConnection CreateConnection()
 		{
-			System.Data.Common.DbConnection connection = new GoogleCalendarConnection();
-			return connection;
+			return new GoogleCalendarConnection();
 		}
 		#endregion
 
@@ -401,8 +394,7 @@ namespace System.Data.CData.GoogleCalendar
 
 		public override System.Data.Common.DbConnectionStringBuilder CreateConnectionStringBuilder()
 		{
-			System.Data.Common.DbConnectionStringBuilder ConnectionStringBuilder = new GoogleCalendarConnectionStringBuilder();
-			return ConnectionStringBuilder;
+			return new GoogleCalendarConnectionStringBuilder();
 		}
 		#endregion
 

@@ -631,36 +631,31 @@ namespace System.Data.CData.GoogleCalendar {
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/Depth/*' />
     public override int Depth {
       get {
-        int val = GetDepth();
-        return val;
+        return GetDepth();
       }
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/FieldCount/*' />
     public override int FieldCount {
       get{
-        int val = GetFieldCount();
-        return val;
+        return GetFieldCount();
       }
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/HasRows/*' />
     public override bool HasRows {
       get {
-        bool val = GetHasRows();
-        return val;
+        return GetHasRows();
       }
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/IsClosed/*' />
     public override bool IsClosed {
       get {
-        bool val = GetIsClosed();
-        return val;
+        return GetIsClosed();
       }
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/RecordsAffected/*' />
     public override int RecordsAffected {
       get {
-        int val = GetRecordsAffected();
-        return val;
+        return GetRecordsAffected();
       }
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/VisibleFieldCount/*' />
@@ -671,20 +666,17 @@ namespace System.Data.CData.GoogleCalendar {
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/Read/*' />
     public override bool Read()
     {
-      bool canRead = base.Read();
-      return canRead;
+      return base.Read();
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/NextResult/*' />
     public override bool NextResult()
     {
-      bool hasNextResultSet = base.NextResult();
-      return hasNextResultSet;
+      return base.NextResult();
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetSchemaTable/*' />
     public override DataTable GetSchemaTable()
     {
-      DataTable schema = base.GetSchemaTable();
-      return schema;
+      return base.GetSchemaTable();
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/Close/*' />
     public override void Close()
@@ -694,86 +686,72 @@ namespace System.Data.CData.GoogleCalendar {
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetName/*' />
     public override string GetName(int ordinal)
     {
-      string columnName = base.GetName(ordinal);
-      return columnName;
+      return base.GetName(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetValue/*' />
     public override object GetValue(int ordinal)
     {
-      object val = base.GetValue(ordinal);
-      return val;
+      return base.GetValue(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetValue1/*' />
     public object GetValue(string name)
     {
-      object val = GetValue(GetOrdinal(name));
-      return val;
+      return GetValue(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetValues/*' />
     public override int GetValues(object[] values)
     {
-      int count = base.GetValues(values);
-      return count;
+      return base.GetValues(values);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/IsDBNull/*' />
     public override bool IsDBNull(int ordinal)
     {
-      bool val = base.IsDBNull(ordinal);
-      return val;
+      return base.IsDBNull(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/IsDBNull1/*' />
     public bool IsDBNull(string name)
     {
-      bool val = IsDBNull(GetOrdinal(name));
-      return val;
+      return IsDBNull(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetFieldType/*' />
     public override Type GetFieldType(int ordinal)
     {
-      Type fieldType = base.GetFieldType(ordinal);
-      return fieldType;
+      return base.GetFieldType(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetFieldType1/*' />
     public Type GetFieldType(string name)
     {
-      Type fieldType = GetFieldType(GetOrdinal(name));
-      return fieldType;
+      return GetFieldType(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDataTypeName/*' />
     public override string GetDataTypeName(int ordinal)
     {
-      string typeName = base.GetDataTypeName(ordinal);
-      return typeName;
+      return base.GetDataTypeName(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDataTypeName1/*' />
     public string GetDataTypeName(string name)
     {
-      string typeName = GetDataTypeName(GetOrdinal(name));
-      return typeName;
+      return GetDataTypeName(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetBoolean/*' />
     public override bool GetBoolean(int ordinal)
     {
-      bool val = base.GetBoolean(ordinal);
-      return val;
+      return base.GetBoolean(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetBoolean1/*' />
     public bool GetBoolean(string name)
     {
-      bool val = GetBoolean(GetOrdinal(name));
-      return val;
+      return GetBoolean(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetByte/*' />
     public override byte GetByte(int ordinal)
     {
-      byte val = base.GetByte(ordinal);
-      return val;
+      return base.GetByte(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetByte1/*' />
     public byte GetByte(string name)
     {
-      byte val = GetByte(GetOrdinal(name));
-      return val;
+      return GetByte(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetSByte/*' />
     public sbyte GetSByte(int ordinal)
@@ -781,215 +759,180 @@ namespace System.Data.CData.GoogleCalendar {
       // Signed and unsigned getters reinterpret the bits of the base same-width value without
       // range checks. For example, a byte of 200 reads as sbyte -56, and an Int16 of -1 reads as
       // ushort 65535.
-      sbyte val = (sbyte)base.GetByte(ordinal);
-      return val;
+      return (sbyte)base.GetByte(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetSByte1/*' />
     public sbyte GetSByte(string name)
     {
-      sbyte val = (sbyte)GetByte(GetOrdinal(name));
-      return val;
+      return (sbyte)GetByte(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetChar/*' />
     public override char GetChar(int ordinal)
     {
-      char val = base.GetChar(ordinal);
-      return val;
+      return base.GetChar(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetChar1/*' />
     public char GetChar(string name)
     {
-      char val = GetChar(GetOrdinal(name));
-      return val;
+      return GetChar(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDateTime/*' />
     public override DateTime GetDateTime(int ordinal)
     {
-      DateTime val = base.GetDateTime(ordinal);
-      return val;
+      return base.GetDateTime(ordinal);
     }
 	/// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDateTime1/*' />
     public DateTime GetDateTime(string name)
     {
-      DateTime val = GetDateTime(GetOrdinal(name));
-      return val;
+      return GetDateTime(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetTimeSpan/*' />
     public TimeSpan GetTimeSpan(int ordinal)
     {
-      TimeSpan val = ReadTimeSpan(ordinal);
-      return val;
+      return ReadTimeSpan(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetTimeSpan1/*' />
     public TimeSpan GetTimeSpan(string name)
     {
-      TimeSpan val = GetTimeSpan(GetOrdinal(name));
-      return val;
+      return GetTimeSpan(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDecimal/*' />
     public override decimal GetDecimal(int ordinal)
     {
-      decimal val = base.GetDecimal(ordinal);
-      return val;
+      return base.GetDecimal(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDecimal1/*' />
     public decimal GetDecimal(string name)
     {
-      decimal val = GetDecimal(GetOrdinal(name));
-      return val;
+      return GetDecimal(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDouble/*' />
     public override double GetDouble(int ordinal)
     {
-      double val = base.GetDouble(ordinal);
-      return val;
+      return base.GetDouble(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetDouble1/*' />
     public double GetDouble(string name)
     {
-      double val = GetDouble(GetOrdinal(name));
-      return val;
+      return GetDouble(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetFloat/*' />
     public override float GetFloat(int ordinal)
     {
-      float val = base.GetFloat(ordinal);
-      return val;
+      return base.GetFloat(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetFloat1/*' />
     public float GetFloat(string name)
     {
-      float val = GetFloat(GetOrdinal(name));
-      return val;
+      return GetFloat(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetGuid/*' />
     public override Guid GetGuid(int ordinal)
     {
-      Guid val = base.GetGuid(ordinal);
-      return val;
+      return base.GetGuid(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetGuid1/*' />
     public Guid GetGuid(string name)
     {
-      Guid val = GetGuid(GetOrdinal(name));
-      return val;
+      return GetGuid(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt16/*' />
     public override short GetInt16(int ordinal)
     {
-      short val = base.GetInt16(ordinal);
-      return val;
+      return base.GetInt16(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt16/*' />
     public short GetInt16(string name)
     {
-      short val = GetInt16(GetOrdinal(name));
-      return val;
+      return GetInt16(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt32/*' />
     public override int GetInt32(int ordinal)
     {
-      int val = base.GetInt32(ordinal);
-      return val;
+      return base.GetInt32(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt32/*' />
     public int GetInt32(string name)
     {
-      int val = GetInt32(GetOrdinal(name));
-      return val;
+      return GetInt32(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt64/*' />
     public override long GetInt64(int ordinal)
     {
-      long val = base.GetInt64(ordinal);
-      return val;
+      return base.GetInt64(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetInt64/*' />
     public long GetInt64(string name)
     {
-      long val = GetInt64(GetOrdinal(name));
-      return val;
+      return GetInt64(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt16/*' />
     public ushort GetUInt16(int ordinal)
     {
       // This is an unchecked cast from the signed Int16, so negative values wrap to large unsigned
       // values.
-      ushort val = (ushort)base.GetInt16(ordinal);
-      return val;
+      return (ushort)base.GetInt16(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt16/*' />
     public ushort GetUInt16(string name)
     {
-      ushort val = (ushort)GetInt16(GetOrdinal(name));
-      return val;
+      return (ushort)GetInt16(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt32/*' />
     public uint GetUInt32(int ordinal)
     {
-      uint val = (uint)base.GetInt32(ordinal);
-      return val;
+      return (uint)base.GetInt32(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt32/*' />
     public uint GetUInt32(string name)
     {
-      uint val = (uint)GetInt32(GetOrdinal(name));
-      return val;
+      return (uint)GetInt32(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt64/*' />
     public ulong GetUInt64(int ordinal)
     {
       // This is an unchecked cast from Int64. For example, -1 becomes ulong 18446744073709551615.
-      ulong val = (ulong)base.GetInt64(ordinal);
-      return val;
+      return (ulong)base.GetInt64(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetUInt64/*' />
     public ulong GetUInt64(string name)
     {
-      ulong val = (ulong)GetInt64(GetOrdinal(name));
-      return val;
+      return (ulong)GetInt64(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetString/*' />
     public override string GetString(int ordinal)
     {
-      string val = base.GetString(ordinal);
-      return val;
+      return base.GetString(ordinal);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetString/*' />
     public string GetString(string name)
     {
-      string val = GetString(GetOrdinal(name));
-      return val;
+      return GetString(GetOrdinal(name));
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetOrdinal/*' />
     public override int GetOrdinal(string name)
     {
-      int ord = base.GetOrdinal(name);
-      return ord;
+      return base.GetOrdinal(name);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetBytes/*' />
     public override long GetBytes(int ordinal, long dataOffset, byte[] buffer, int bufferOffset, int length)
     {
-      long count = base.GetBytes(ordinal, dataOffset, buffer, bufferOffset, length);
-      return count;
+      return base.GetBytes(ordinal, dataOffset, buffer, bufferOffset, length);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetBytes/*' />
     public long GetBytes(string name, long dataOffset, byte[] buffer, int bufferOffset, int length)
     {
-      long count = GetBytes(GetOrdinal(name), dataOffset, buffer, bufferOffset, length);
-      return count;
+      return GetBytes(GetOrdinal(name), dataOffset, buffer, bufferOffset, length);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetChars/*' />
     public override long GetChars(int ordinal, long dataOffset, char[] buffer, int bufferOffset, int length)
     {
-      long count = base.GetChars(ordinal, dataOffset, buffer, bufferOffset, length);
-      return count;
+      return base.GetChars(ordinal, dataOffset, buffer, bufferOffset, length);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetChars/*' />
     public long GetChars(string name, long dataOffset, char[] buffer, int bufferOffset, int length)
     {
-      long count = GetChars(GetOrdinal(name), dataOffset, buffer, bufferOffset, length);
-      return count;
+      return GetChars(GetOrdinal(name), dataOffset, buffer, bufferOffset, length);
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/GetBigDecimal/*' />
     public CDataBigDecimal GetBigDecimal(int ordinal)
@@ -1000,13 +943,11 @@ namespace System.Data.CData.GoogleCalendar {
     }
     public CDataBigDecimal GetBigDecimal(string name)
     {
-      CDataBigDecimal bigDecimal = GetBigDecimal(GetOrdinal(name));
-      return bigDecimal;
+      return GetBigDecimal(GetOrdinal(name));
     }
     public override List<SQLWarning> GetWarnings()
     {
-      List<SQLWarning> warnings = base.GetWarnings();
-      return warnings;
+      return base.GetWarnings();
     }
     /// <include file='Doc/GoogleCalendarDataReader.xml' path='/GoogleCalendarDataReader/ClearWarnings/*' />
     public override void ClearWarnings()
