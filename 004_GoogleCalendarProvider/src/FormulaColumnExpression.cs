@@ -11,8 +11,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		protected override IColumnNodeCopy CreateCopy() {
-			IColumnNodeCopy c = new FormulaColumnExpression(this);
-			return c;
+			return new FormulaColumnExpression(this);
 		}
 		
 		public override ISqlScope RewriteScope(ISqlScope scope) {
@@ -21,13 +20,11 @@ namespace GoogleCalendarProvider {
 			// The column is replaced by the formula column itself, cast from qh, which must return
 			// an SqlFormulaColumn.
 			newCols.Add((SqlFormulaColumn)qh());
-			ISqlScope result = scope.Eh(builder.BuildColumns(newCols));
-			return result;
+			return scope.Eh(builder.BuildColumns(newCols));
 		}
 		
 		public override bool SupportsRewrite() {
-			bool c = true;
-			return c;
+			return true;
 		}
     }
 	
@@ -38,18 +35,15 @@ namespace GoogleCalendarProvider {
 		private ResultState.ResultKind kind;
 		
 		public bool HasKind() {
-			bool c = kind != ResultKind.None;
-			return c;
+			return kind != ResultKind.None;
 		}
 		
 		public bool IsPrimary() {
-			bool c = kind == ResultKind.Primary;
-			return c;
+			return kind == ResultKind.Primary;
 		}
 		
 		public int GetCount() {
-			int c = count;
-			return c;
+			return count;
 		}
 	}
 	
@@ -65,8 +59,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public SimpleList<SqlQueryStatement> GetChildren() {
-			SimpleList<SqlQueryStatement> f = children;
-			return f;
+			return children;
 		}
 		
 		/// <summary>
@@ -76,8 +69,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public override SqlCollection<SqlOrderSpec> GetOrderBy() {
-			SqlCollection<SqlOrderSpec> k = null;
-			return k;
+			return null;
 		}
 		
 		public override void Accept(ISqlQueryVisitor visitor) {
@@ -111,8 +103,7 @@ namespace GoogleCalendarProvider {
 			}
 			// The base state is copied after the cloned children are added.
 			copy.Copy(this);
-			object n = copy;
-			return n;
+			return copy;
 		}
     }
 	
@@ -186,8 +177,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public override ExecutionPlan GetPlan() {
-			ExecutionPlan vp = planOptions;
-			return vp;
+			return planOptions;
 		}
 		
 		private void SetPlanFlag(bool value) {
@@ -207,8 +197,7 @@ namespace GoogleCalendarProvider {
 		
 		protected override ExecutionPlan ResolveScoped(ScopedConnection<EvdeFen.Sql.IDataConnection> scoped, EvdeFen.Sql.IDataConnection s) {
 			scoped.T(GetPlan());
-			ExecutionPlan plan = GetPlan();
-			return plan;
+			return GetPlan();
 		}
 	}
 	
@@ -225,8 +214,7 @@ namespace GoogleCalendarProvider {
 		private static int defaultCacheSize = 150;
 		
 		public override IChainedJoin GetPlan() {
-			IChainedJoin result = join;
-			return result;
+			return join;
 		}
 		
 		internal QueryPlanExecutor(IDataConnection conn, PlanBuilder planBuilder, ExecutionPlan executionPlan) : base(conn) {
@@ -299,29 +287,24 @@ namespace GoogleCalendarProvider {
 		
 		protected virtual int ReadLimit(ScopedConnection<IDataConnection> c) {
 			SqlSelectStatement select = (SqlSelectStatement)(c.x());
-			int limit = select.GetLimit();
-			return limit;
+			return select.GetLimit();
 		}
 		
 		protected virtual int ReadOffset(ScopedConnection<IDataConnection> c) {
 			SqlSelectStatement select = (SqlSelectStatement)(c.x());
-			int offset = select.GetOffset();
-			return offset;
+			return select.GetOffset();
 		}
 		
 		private IChainedJoin CreateJoin(SqlStatement statement, SqlTable table, JoinType joinType) {
-			IChainedJoin result = builder.RF(statement, table, joinType);
-			return result;
+			return builder.RF(statement, table, joinType);
 		}
 		
 		protected override IChainedJoin ResolveScoped(ScopedConnection<IDataConnection> c, IDataConnection s) {
-			IChainedJoin result = CreatePlan(c, s);
-			return result;
+			return CreatePlan(c, s);
 		}
 		
 		protected override IChainedJoin ResolveRequest(ConnectionRequest<IDataConnection> c, IDataConnection s) {
-			IChainedJoin result = null;
-			return result;
+			return null;
 		}
 		
 		protected override void OnInitialize(IDataConnection conn) {
@@ -361,8 +344,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		protected bool IsServerSide(IFunction function) {
-			bool serverSide = (function != null && function.IsServerSideFunction() && !(function is ClientOnlyFunction));
-			return serverSide;
+			return (function != null && function.IsServerSideFunction() && !(function is ClientOnlyFunction));
 		}
 		
 		public RewrittenQuery Rewrite(PlanBuilder builder) {
@@ -394,8 +376,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		protected override RewrittenQuery CreateResult(PlanBuilder m, SqlQueryStatement c) {
-			RewrittenQuery result = new RewrittenQuery(m, c, subTable);
-			return result;
+			return new RewrittenQuery(m, c, subTable);
 		}
 	}
 	
@@ -409,13 +390,11 @@ namespace GoogleCalendarProvider {
 		private SqlFormulaColumn CreateCountColumn() {
 			SqlCollection<SqlExpression> parameters = new SqlCollection<SqlExpression>();
 			parameters.Add(new SqlWildcardColumn());
-			SqlFormulaColumn column = new SqlFormulaColumn(countFunction, parameters);
-			return column;
+			return new SqlFormulaColumn(countFunction, parameters);
 		}
 		
 		private SqlFormulaColumn GetCountColumn() {
-			SqlFormulaColumn column = CreateCountColumn();
-			return column;
+			return CreateCountColumn();
 		}
 		
 		/// <summary>

@@ -225,8 +225,7 @@ namespace GoogleCalendarProvider {
 
     public static int CommandBehaviorToInt(CommandBehavior b) {
       int h = (int)b;
-      int k = h;
-      return k;
+      return h;
     }
 
     public static bool ParseBool(string b) {
@@ -727,8 +726,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      QueryParameter s = null;
-      return s;
+      return null;
     }
 
     public static void BindParameters(SqlParser b, QueryParameterCollection h, string k) {
@@ -880,8 +878,7 @@ namespace GoogleCalendarProvider {
           int s = q.StartsWith("@") ? 1 : 0;
           z = !ConnectionStringUtil.O(h, m, q, s);
           if (!z) {
-            QueryParameter y = l;
-            return y;
+            return l;
           }
         }
       }
@@ -911,8 +908,7 @@ namespace GoogleCalendarProvider {
         h += (int)l;
       }
 
-      string m = "" + h;
-      return m;
+      return "" + h;
     }
 
     public static string GetFormulaAlias(SqlFormulaColumn b) {
@@ -926,8 +922,7 @@ namespace GoogleCalendarProvider {
         k = "rsbexpr" + ComputeNameHash(k);
       }
 
-      string m = k;
-      return m;
+      return k;
     }
 
     private static void AppendFormulaParts(SqlFormulaColumn b, TextBuffer h) {
@@ -968,14 +963,12 @@ namespace GoogleCalendarProvider {
     }
 
     private static string EscapeName(string b) {
-      string h = ConnectionStringUtil.Qm(b);
-      return h;
+      return ConnectionStringUtil.Qm(b);
     }
 
     public static bool IsNumericValue(object b) {
       // Only the built-in numeric types count; char and bool do not.
-      bool h = b is sbyte || b is byte || b is short || b is ushort || b is int || b is uint || b is long || b is ulong || b is float || b is double || b is decimal;
-      return h;
+      return b is sbyte || b is byte || b is short || b is ushort || b is int || b is uint || b is long || b is ulong || b is float || b is double || b is decimal;
     }
 
     public static int ParseIntOrThrow(string b) {
@@ -1069,8 +1062,7 @@ namespace GoogleCalendarProvider {
             SQLQuery aa = new SQLQuery(z, b.GetCommandType(), b.GetQueryId(), b.GetBatchId());
             aa.SetPrepared(b.GetPreparedResult());
             aa.SetSettings(b.GetSettings());
-            SQLQuery ac = aa;
-            return ac;
+            return aa;
           }
         }
       }
@@ -1146,8 +1138,7 @@ namespace GoogleCalendarProvider {
     }
 
     public static ColumnInfo[] ListColumns(IDataConnection b, string h) {
-      ColumnInfo[] k = GetColumnsOrThrow(b, null, null, h);
-      return k;
+      return GetColumnsOrThrow(b, null, null, h);
     }
 
     public static ColumnInfo[] GetColumnsOrThrow(IDataConnection b, string h, string k, string l) {
@@ -1170,18 +1161,15 @@ namespace GoogleCalendarProvider {
     }
 
     public static ColumnInfoCollection GetTableMetadata(IDataConnection b, string h) {
-      ColumnInfoCollection k = GetTableMetadataFiltered(b, null, null, h);
-      return k;
+      return GetTableMetadataFiltered(b, null, null, h);
     }
 
     public static ColumnInfoCollection GetTableMetadataFiltered(IDataConnection b, string h, string k, string l) {
-      ColumnInfoCollection m = new ColumnInfoCollection(GetColumnsOrThrow(b, h, k, l));
-      return m;
+      return new ColumnInfoCollection(GetColumnsOrThrow(b, h, k, l));
     }
 
     public static TableInfo GetTableInfo(HttpClientHelper b, string h, bool k) {
-      TableInfo l = FindTableInfo((IDataConnection)b.bA("connection"), null, null, h, k, false);
-      return l;
+      return FindTableInfo((IDataConnection)b.bA("connection"), null, null, h, k, false);
     }
 
     public static TableInfo FindTableInfo(IDataConnection b, string h, string k, string l, bool m, bool q) {
@@ -1341,8 +1329,7 @@ namespace GoogleCalendarProvider {
 
       h.Ak(k);
       h.AF(QueryHelper.OperandKind.ARRAY);
-      ColumnCriteriaBuilder q = h;
-      return q;
+      return h;
     }
 
     public static string SubstituteUrlTemplate(SimpleList<QueryParam> b, string[] h, bool k, bool l, bool m) {
@@ -1452,8 +1439,7 @@ namespace GoogleCalendarProvider {
         throw new KeywordException("500", k.ToString());
       }
 
-      string aa = "";
-      return aa;
+      return "";
     }
 
     private static SimpleList<string> ExtractBetween(string b, string h, string k) {
@@ -1478,8 +1464,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      SimpleList<string> z = l;
-      return z;
+      return l;
     }
 
     public static string BuildQueryString(SimpleList<QueryParam> b, bool h) {
@@ -1497,8 +1482,7 @@ namespace GoogleCalendarProvider {
         k += m == l - 1 ? q : q + "&";
       }
 
-      string s = k;
-      return s;
+      return k;
     }
 
     public static void AddExtraInfoColumn(ColumnInfo b, HttpHeaderSet h, string k, string l, string m) {
@@ -1618,8 +1602,7 @@ namespace GoogleCalendarProvider {
       }
 
       af.Eh("</api:script>");
-      string av = af.ToString();
-      return av;
+      return af.ToString();
     }
 
     private static string BuildColumnElement(ColumnInfo b, string h, TextBuffer k, bool l, bool m) {
@@ -1631,8 +1614,7 @@ namespace GoogleCalendarProvider {
       string ac = ConnectionStringUtil.md(b.GetReference()) ? "" : " references=\"" + b.GetReference() + "\"";
       AppendColumnOtherAttributes(b, k);
       string af = "<" + (m ? "input" : "attr") + " name=\"{0}\" xs:type=\"{1}\"{2}{3}{4}{5}{6} description=\"{7}\"{8}/>";
-      string ag = string.Format(af, (l ? ConnectionStringUtil.Qm(b.GetColumnName()) : ConnectionStringUtil.xx(b.GetColumnName(), false, true)), q, s, y, z, aa, ac, ConnectionStringUtil.QO(ConnectionStringUtil.Wu(b.GetDescription(), "")), k.ToString());
-      return ag;
+      return string.Format(af, (l ? ConnectionStringUtil.Qm(b.GetColumnName()) : ConnectionStringUtil.xx(b.GetColumnName(), false, true)), q, s, y, z, aa, ac, ConnectionStringUtil.QO(ConnectionStringUtil.Wu(b.GetDescription(), "")), k.ToString());
     }
 
     private static string GetSizeAttributes(ColumnInfo b) {
@@ -1649,8 +1631,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      string k = h;
-      return k;
+      return h;
     }
 
     private static string GetReadonlyAttribute(ColumnInfo b, string h) {
@@ -1666,8 +1647,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      string q = k;
-      return q;
+      return k;
     }
 
     private static void AppendColumnOtherAttributes(ColumnInfo b, TextBuffer h) {
@@ -1709,8 +1689,7 @@ namespace GoogleCalendarProvider {
         k = string.Format(k, b, h);
       }
 
-      string m = k;
-      return m;
+      return k;
     }
 
     public static void CollectLowerExtraInfo(ColumnInfo b, KeyedRows<string, string> h, string k) {
@@ -1820,8 +1799,7 @@ namespace GoogleCalendarProvider {
     public static bool IsPassThroughQuery(NativeConnection2 b, SQLQuery h) {
       // Pass-through needs command type 1 and either the connection's setting or a pass-through
       // statement.
-      bool k = h.GetCommandType() == 1 && (b.JR() || h.GetQuery().GetStatement() is SqlPassThroughStatement);
-      return k;
+      return h.GetCommandType() == 1 && (b.JR() || h.GetQuery().GetStatement() is SqlPassThroughStatement);
     }
 
     public static string[] GetReplicateCheckColumns(IDataConnection b, SqlTable h, ILogger k) {
@@ -1830,8 +1808,7 @@ namespace GoogleCalendarProvider {
       // Key field names from the configuration are joined with ',' so they parse like the
       // connection property.
       string m = ConnectionStringUtil.IK(y, ProviderConfig.OptionsBuilder.GetConfigAsStringArray(DbOptions.InitiateReplicateKeyFieldName, new string[] { "" }));
-      string[] q = GetReplicateColumnList(b, h, k, l, m);
-      return q;
+      return GetReplicateColumnList(b, h, k, l, m);
     }
 
     public static string[] GetReplicateColumnList(IDataConnection b, SqlTable h, ILogger k, string l, string m) {
@@ -1861,8 +1838,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      string[] ag = z.p(typeof(string));
-      return ag;
+      return z.p(typeof(string));
     }
 
     private static SimpleList<string> ParseColumnMappings(string b, string h, string k, string l, char m) {
