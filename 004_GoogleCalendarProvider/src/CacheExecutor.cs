@@ -504,8 +504,7 @@ namespace GoogleCalendarProvider
 		    }
 
             preprocessor.Y(queryTimeout);
-			IResultSet rs = preprocessor.AA(parameters);
-			return rs;
+			return preprocessor.AA(parameters);
 		}
 
 		private IResultSet CacheSelectInto()
@@ -946,8 +945,7 @@ namespace GoogleCalendarProvider
 
 		public Object GetValue(int columnIndex)
 		{
-			Object Value = this.currentRow.Values[columnIndex];
-			return Value;
+			return this.currentRow.Values[columnIndex];
 		}
 
 		public Object GetValue(int columnIndex, int columnType)

@@ -85,8 +85,7 @@ namespace GoogleCalendarProvider
     /// </summary>
     public DbOption GetDbOption()
     {
-      DbOption dbo = this.Connection.GetOptions();
-      return dbo;
+      return this.Connection.GetOptions();
     }
 
     /// <summary>
@@ -94,8 +93,7 @@ namespace GoogleCalendarProvider
     /// </summary>
     public IDataAccess GetNext()
     {
-      IDataAccess dac = this.NextAccess;
-      return dac;
+      return this.NextAccess;
     }
 
     /// <summary>
@@ -174,15 +172,13 @@ namespace GoogleCalendarProvider
         lookup.Execute(env, method);
       }
 
-      SimpleList<HttpHeaderSet> rows = coll.GetRows();
-      return rows;
+      return coll.GetRows();
     }
 
     public virtual IQueryEvaluationResult CanExecute(SQLQuery q)
     {
       IQueryEvaluation accessPoint = this.Connection.GetQueryEvaluator();
-      IQueryEvaluationResult result = accessPoint.CanExecute(q);
-      return result;
+      return accessPoint.CanExecute(q);
     }
 
     /// <summary>
@@ -190,8 +186,7 @@ namespace GoogleCalendarProvider
     /// </summary>
     public IDataConnection GetConnection()
     {
-      IDataConnection conn = this.Connection;
-      return conn;
+      return this.Connection;
     }
 
     protected internal string GetSchemaPath(string spName, bool forTables)
@@ -314,8 +309,7 @@ namespace GoogleCalendarProvider
         }
         this.activeSchema = ProviderSchema.GetSchema(schemaName);
       }
-      ProviderSchema standardNames = this.activeSchema;
-      return standardNames;
+      return this.activeSchema;
     }
 
     /// <summary>
@@ -887,8 +881,7 @@ namespace GoogleCalendarProvider
         throw errors.Get(0);
       }
       
-      SimpleList<HttpHeaderSet> rs = reader.GetRows();
-      return rs;
+      return reader.GetRows();
     }
 
     protected internal string ResolveCatalog(string catalog)
@@ -977,8 +970,7 @@ namespace GoogleCalendarProvider
 
     public virtual ResponseReader CreateReader(HttpClientHelper context, object cacheId, ObjectDictionary qp)
     {
-      ResponseReader res = new ScriptReader(this.GetSession(), context, cacheId, qp);
-      return res;
+      return new ScriptReader(this.GetSession(), context, cacheId, qp);
     }
 
     internal virtual ResponseReader CreateHttpReader(HttpClientHelper context, object cacheId, SQLQuery q, ObjectDictionary qp, 

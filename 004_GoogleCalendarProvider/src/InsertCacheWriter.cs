@@ -40,8 +40,7 @@ namespace GoogleCalendarProvider {
             if (result == null)
                 result = new WriteResult();
 
-            WriteResult writeResult = result;
-            return writeResult;
+            return result;
         }
 
         protected internal override string BuildStatement(SqlTable table, ColumnInfo[] columns) {
@@ -53,8 +52,7 @@ namespace GoogleCalendarProvider {
             SqlInsertStatement insert = new SqlInsertStatement(null);
             insert.SetTable(table);
             insert.SetColumns(insertColumns);
-            string statement = Session.hy(insert);
-            return statement;
+            return Session.hy(insert);
         }
     }
 }

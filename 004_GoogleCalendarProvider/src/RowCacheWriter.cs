@@ -343,8 +343,7 @@ namespace GoogleCalendarProvider {
                 dataTable.Columns.Add(new DataColumn(column.GetColumnAlias(), typeof(object)));
             }
 
-            DbCommand preparedCommand = command;
-            return preparedCommand;
+            return command;
         }
 
         protected internal virtual void AddRowToTable(DataTable table, ColumnInfo[] columns, object[] values) {
@@ -364,13 +363,11 @@ namespace GoogleCalendarProvider {
                 table.Rows.Clear();
             }
 
-            WriteResult updateResult = result;
-            return updateResult;
+            return result;
         }
 
         protected internal DbTransaction StartTransaction() {
-            DbTransaction transaction = Session.T().BeginTransaction();
-            return transaction;
+            return Session.T().BeginTransaction();
         }
 
         /// <summary>
@@ -417,8 +414,7 @@ namespace GoogleCalendarProvider {
                 }
             }
 
-            int timestampIndex = index;
-            return timestampIndex;
+            return index;
         }
 
         /// <summary>
@@ -447,13 +443,11 @@ namespace GoogleCalendarProvider {
             WriteResult result = new WriteResult();
             result.bpl = command.ExecuteNonQuery();
 
-            WriteResult batchResult = result;
-            return batchResult;
+            return result;
         }
 
         protected internal KeyedRows<string, object> GetRowIndex() {
-            KeyedRows<string, object> rowIndex = RowIndex;
-            return rowIndex;
+            return RowIndex;
         }
     }
 }

@@ -108,8 +108,7 @@ namespace GoogleCalendarProvider {
             insert.SetTable(table);
             insert.SetColumns(insertColumns);
 
-            string statement = Session.hy(insert);
-            return statement;
+            return Session.hy(insert);
         }
 
         /// <summary>

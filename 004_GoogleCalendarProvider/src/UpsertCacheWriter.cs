@@ -40,23 +40,20 @@ namespace GoogleCalendarProvider {
             if (result == null)
                 result = new WriteResult();
 
-            WriteResult writeResult = result;
-            return writeResult;
+            return result;
         }
 
         protected internal override string BuildStatement(SqlTable table, ColumnInfo[] columns) {
             // No statement text is used here because CreateCommand2 is overridden and never calls
             // this.
-            string statement = null;
-            return statement;
+            return null;
         }
 
         protected internal override DbCommand CreateCommand2(SqlTable table, ColumnInfo[] columns, out DataTable dataTable) {
             if (Logger != null)
                 Logger.Log(4, "", "Preparing upsert statement.");
 
-            DbCommand command = Session.Rl(table, columns, out dataTable);
-            return command;
+            return Session.Rl(table, columns, out dataTable);
         }
 
         protected internal override void AddRowToTable(DataTable table, ColumnInfo[] columns, object[] values) {

@@ -18,86 +18,72 @@ namespace GoogleCalendarProvider {
 
 		public virtual int GetCount()
 		{
-			int count = ((NodeNavigator) Wrapped).T();
-			return count;
+			return ((NodeNavigator) Wrapped).T();
 		}
 
 		public virtual string GetName(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).N(index);
-			return result;
+			return ((NodeNavigator) Wrapped).N(index);
 		}
 
 		public virtual string GetPrefixAt(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).r(index);
-			return result;
+			return ((NodeNavigator) Wrapped).r(index);
 		}
 
 		public virtual string GetLocalNameAt(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).J(index);
-			return result;
+			return ((NodeNavigator) Wrapped).J(index);
 		}
 
 		public virtual string GetValue(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).v(index);
-			return result;
+			return ((NodeNavigator) Wrapped).v(index);
 		}
 
 		public virtual int GetSize()
 		{
-			int size = ((NodeNavigator) Wrapped).H();
-			return size;
+			return ((NodeNavigator) Wrapped).H();
 		}
 
 		public virtual string GetRawValue(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).sp(index);
-			return result;
+			return ((NodeNavigator) Wrapped).sp(index);
 		}
 
 		public virtual string GetTypedValue(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).sT(index);
-			return result;
+			return ((NodeNavigator) Wrapped).sT(index);
 		}
 
 		public virtual string GetDisplay(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).sI(index);
-			return result;
+			return ((NodeNavigator) Wrapped).sI(index);
 		}
 
 		public virtual string GetFormatted(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).sf(index);
-			return result;
+			return ((NodeNavigator) Wrapped).sf(index);
 		}
 
 		public virtual string GetText()
 		{
-			string text = ((NodeNavigator) Wrapped).J();
-			return text;
+			return ((NodeNavigator) Wrapped).J();
 		}
 
 		public virtual string GetNodeText()
 		{
-			string text = ((NodeNavigator) Wrapped).r();
-			return text;
+			return ((NodeNavigator) Wrapped).r();
 		}
 
 		public virtual string GetRootName()
 		{
-			string name = ((NodeNavigator) Wrapped).a();
-			return name;
+			return ((NodeNavigator) Wrapped).a();
 		}
 
 		public virtual string GetBaseUri()
 		{
-			string uri = ((NodeNavigator) Wrapped).N();
-			return uri;
+			return ((NodeNavigator) Wrapped).N();
 		}
 
 		public virtual void SetNamespace(string value)
@@ -109,44 +95,37 @@ namespace GoogleCalendarProvider {
 		{
 			// The navigator answers a "HasXPath=" query as text, which is read as a boolean
 			// defaulting to false.
-			bool result = ConnectionStringUtil.WF(((NodeNavigator) Wrapped).sJ("HasXPath=" + xpath), false);
-			return result;
+			return ConnectionStringUtil.WF(((NodeNavigator) Wrapped).sJ("HasXPath=" + xpath), false);
 		}
 
 		public virtual string GetDocumentName()
 		{
-			string name = ((NodeNavigator) Wrapped).e();
-			return name;
+			return ((NodeNavigator) Wrapped).e();
 		}
 
 		public virtual string GetNamespaceName()
 		{
-			string name = ((NodeNavigator) Wrapped).U();
-			return name;
+			return ((NodeNavigator) Wrapped).U();
 		}
 
 		public virtual string GetPath()
 		{
-			string path = ((NodeNavigator) Wrapped).To();
-			return path;
+			return ((NodeNavigator) Wrapped).To();
 		}
 
 		public virtual string GetKeyAt(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).T(index);
-			return result;
+			return ((NodeNavigator) Wrapped).T(index);
 		}
 
 		public virtual int GetIndex()
 		{
-			int index = ((NodeNavigator) Wrapped).o();
-			return index;
+			return ((NodeNavigator) Wrapped).o();
 		}
 
 		public virtual string GetTag(int index)
 		{
-			string result = ((NodeNavigator) Wrapped).I(index);
-			return result;
+			return ((NodeNavigator) Wrapped).I(index);
 		}
 	}
 }
