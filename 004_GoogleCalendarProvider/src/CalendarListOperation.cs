@@ -36,8 +36,7 @@ namespace GoogleCalendarProvider {
 		}
 		public string GetRootElement()
         {
-			string result = "";
-			return result;
+			return "";
 		}
 		public void Execute(HttpClientHelper context)
         {

@@ -34,13 +34,11 @@ namespace GoogleCalendarProvider {
 
 		public string BuildQueryString()
         {
-			string text = QueryHelper.SubstituteUrlTemplate(this.parameters, this.GetUrlTemplates(), true, true, true) + QueryHelper.BuildQueryString(this.parameters, true);
-			return text;
+			return QueryHelper.SubstituteUrlTemplate(this.parameters, this.GetUrlTemplates(), true, true, true) + QueryHelper.BuildQueryString(this.parameters, true);
 		}
 		public bool HasKeyFilter()
         {
-			bool t = this.hasKeyFilter;
-			return t;
+			return this.hasKeyFilter;
 		}
 		public void SetStatement(EvdeFen.Sql.SqlStatement statement, EvdeFen.Sql.StatementType type)
         {

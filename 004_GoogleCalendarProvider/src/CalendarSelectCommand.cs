@@ -5,8 +5,7 @@ namespace GoogleCalendarProvider {
   internal class CalendarSelectCommand : OperationBase, Document, IResultHandler {
     private PagedRequestExecutor oEventsProcedure;
     public string GetRootElement() {
-      String schema = "";
-      return schema;
+      return "";
     }
     public void Execute(HttpClientHelper requestProtocol) {
       this.addSchema(requestProtocol, StatementType.SELECT);

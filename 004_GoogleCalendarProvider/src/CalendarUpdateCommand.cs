@@ -4,8 +4,7 @@ using EvdeFen.Sql;
 namespace GoogleCalendarProvider {
   internal class CalendarUpdateCommand : OperationBase, Document, IResultHandler {
     public String GetRootElement() {
-      String schema = "";
-      return schema;
+      return "";
     }
     public void Execute(HttpClientHelper requestProtocol) {
       String id = requestProtocol.getValue("id");

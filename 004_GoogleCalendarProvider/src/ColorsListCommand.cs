@@ -4,8 +4,7 @@ using EvdeFen.Sql;
 namespace GoogleCalendarProvider {
   internal class ColorsListCommand : OperationBase, Document {
     public String GetRootElement() {
-      String schema = "";
-      return schema;
+      return "";
     }
     public void Execute(HttpClientHelper requestProtocol) {
       this.initialize(requestProtocol);

@@ -19,8 +19,7 @@ namespace GoogleCalendarProvider {
 
         public bool HasFlag(int flag) {
             // Only set bits count; a flag of zero always gives false.
-            bool hasFlag = ((Options & flag) > 0);
-            return hasFlag;
+            return ((Options & flag) > 0);
         }
     }
 }

@@ -59,8 +59,7 @@ namespace GoogleCalendarProvider
         }
         public bool HasEscape()
         {
-            bool result = this.escapeChar != '\0';
-            return result;
+            return this.escapeChar != '\0';
         }
         public void WriteText(string text)
         {
@@ -423,8 +422,7 @@ namespace GoogleCalendarProvider
         }
         private bool HasQuote()
         {
-            bool result = this.quoteChar != '\0';
-            return result;
+            return this.quoteChar != '\0';
         }
         private bool IsRecordEnd(char c)
         {
@@ -442,8 +440,7 @@ namespace GoogleCalendarProvider
         }
         private bool IsWhitespace(char c)
         {
-            bool result = char.IsWhiteSpace(c);
-            return result;
+            return char.IsWhiteSpace(c);
         }
         public void WriteSpan(char[] chars, int offset, int count)
         {

@@ -4,8 +4,7 @@ namespace GoogleCalendarProvider {
 	internal class EventSchemaOperation : OperationBase, Document {
 		public string GetRootElement()
         {
-			string result = null;
-			return result;
+			return null;
 		}
 		private void AddColumn(string name, string dataType, string tableName, bool readOnly, string internalName, string description, bool nullable)
         {

@@ -4,8 +4,7 @@ namespace GoogleCalendarProvider {
 		private RecordList<HttpHeaderSet> results = new RecordList<HttpHeaderSet>();
 		public string GetRootElement()
         {
-			string result = "";
-			return result;
+			return "";
 		}
 		public void Execute(HttpClientHelper context)
         {

@@ -84,8 +84,7 @@ namespace GoogleCalendarProvider {
       return false;
     }
     public String GetRootElement() {
-      String schema = "";
-      return schema;
+      return "";
     }
     public void onRow(HttpClientHelper context) {
       nRecordsForLimit++;
@@ -105,8 +104,7 @@ namespace GoogleCalendarProvider {
       }
     }
     public String GetNextPageToken() {
-      String sNextPageToken1 = sToken;
-      return sNextPageToken1;
+      return sToken;
     }
     public void onRows(SimpleList<HttpHeaderSet> rows) {
     }
@@ -152,8 +150,7 @@ namespace GoogleCalendarProvider {
       }
     }
     public bool HasNextPage() {
-      bool _ResponseCompleted1 = this._ResponseCompleted;
-      return _ResponseCompleted1;
+      return this._ResponseCompleted;
     }
     public void character(char[] buffer, int start, int end) {
       _ExtraDecode.data(new String(buffer, start, end));

@@ -51,8 +51,7 @@ namespace GoogleCalendarProvider {
     /// <param name="sMsg"/>
     /// <param name="parms"/>
     public static KeywordException CreateException(String sEx, String sMsg, params Object[] parms) {
-      KeywordException exception = Localization.build(Instance, sEx, sMsg, parms);
-      return exception;
+      return Localization.build(Instance, sEx, sMsg, parms);
     }
 
     /// <summary>

@@ -90,8 +90,7 @@ namespace GoogleCalendarProvider
             list.Add("OdaPassword");
             list.Add("Password");
             list.Add("ProxyPassword");
-            string[] result = list.ToArray();
-            return result;
+            return list.ToArray();
         }
 
         /// <summary>
@@ -787,8 +786,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private static string GetDefaultLocation()
         {
-            string result = "%APPDATA%\\CData\\GoogleCalendar Data Provider\\Schema";
-            return result;
+            return "%APPDATA%\\CData\\GoogleCalendar Data Provider\\Schema";
         }
     }
 }
