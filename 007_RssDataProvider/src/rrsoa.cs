@@ -107,13 +107,11 @@ namespace RssDataProvider
 
         public string GetSessionNote()
         {
-            string result = sessionNote;
-            return result;
+            return sessionNote;
         }
         public string GetAccessTokenUrl()
         {
-            string result = accessTokenUrl;
-            return result;
+            return accessTokenUrl;
         }
         public void SetAccessTokenUrl(string value)
         {
@@ -126,8 +124,7 @@ namespace RssDataProvider
         }
         public string GetRequestTokenUrl()
         {
-            string result = this.requestTokenUrl;
-            return result;
+            return this.requestTokenUrl;
         }
         public void SetRequestTokenUrl(string value)
         {
@@ -140,8 +137,7 @@ namespace RssDataProvider
         }
         public string GetAuthorizeUrl()
         {
-            string result = this.authorizeUrl;
-            return result;
+            return this.authorizeUrl;
         }
         public void SetAuthorizeUrl(string value)
         {
@@ -154,8 +150,7 @@ namespace RssDataProvider
         }
         public string GetVerifier()
         {
-            string result = this.verifier;
-            return result;
+            return this.verifier;
         }
         public void SetVerifier(string value)
         {
@@ -169,8 +164,7 @@ namespace RssDataProvider
 
         public string GetVersion()
         {
-            string result = this.version;
-            return result;
+            return this.version;
         }
 
         public void SetVersion(string value)
@@ -193,8 +187,7 @@ namespace RssDataProvider
         }
         public string GetUser()
         {
-            string result = this.user;
-            return result;
+            return this.user;
         }
         public void SetPassword(string value)
         {
@@ -207,8 +200,7 @@ namespace RssDataProvider
         }
         public string GetPassword()
         {
-            string result = this.password;
-            return result;
+            return this.password;
         }
         
         public void SetScope(string value)
@@ -222,14 +214,12 @@ namespace RssDataProvider
         }
         public string GetScope()
         {
-            string result = this.scope;
-            return result;
+            return this.scope;
         }
 
         public string GetClientId()
         {
-            string result = this.clientId;
-            return result;
+            return this.clientId;
         }
         public void SetClientId(string value)
         {
@@ -242,8 +232,7 @@ namespace RssDataProvider
         }
         public string GetClientSecret()
         {
-            string result = this.clientSecret;
-            return result;
+            return this.clientSecret;
         }
         public void SetClientSecret(string value)
         {
@@ -257,8 +246,7 @@ namespace RssDataProvider
 
         public string GetLaunchBrowserCmd()
         {
-            string result = this.launchBrowserCmd;
-            return result;
+            return this.launchBrowserCmd;
         }
         public void SetLaunchBrowserCmd(string value)
         {
@@ -271,8 +259,7 @@ namespace RssDataProvider
         }
         public string GetCallbackUrl()
         {
-            string result = this.callbackUrl;
-            return result;
+            return this.callbackUrl;
         }
         public void SetCallbackUrl(string value)
         {
@@ -285,8 +272,7 @@ namespace RssDataProvider
         }
         public string GetToken()
         {
-            string result = this.token;
-            return result;
+            return this.token;
         }
         public void SetToken(string value)
         {
@@ -299,8 +285,7 @@ namespace RssDataProvider
         }
         public string GetTokenSecret()
         {
-            string result = this.tokenSecret;
-            return result;
+            return this.tokenSecret;
         }
         public void SetTokenSecret(string value)
         {
@@ -314,8 +299,7 @@ namespace RssDataProvider
 
         public int GetSignMethodCode()
         {
-            int result = this.signMethodCode;
-            return result;
+            return this.signMethodCode;
         }
         public void SetSignMethod(string value)
         {
@@ -362,8 +346,7 @@ namespace RssDataProvider
 
         public string GetGrantType()
         {
-            string result = this.grantType;
-            return result;
+            return this.grantType;
         }
         public void SetGrantType(string value)
         {
@@ -376,8 +359,7 @@ namespace RssDataProvider
         }
         public string GetPostData()
         {
-            string result = this.postData;
-            return result;
+            return this.postData;
         }
         public void SetPostData(string value)
         {
@@ -408,8 +390,7 @@ namespace RssDataProvider
         }
         public ColumnMap GetParameters()
         {
-            ColumnMap result = this.parameters;
-            return result;
+            return this.parameters;
         }
         public void SetParameters(ColumnMap value)
         {
@@ -422,34 +403,28 @@ namespace RssDataProvider
         }
         public ColumnMap GetHeaders()
         {
-            ColumnMap result = this.headers;
-            return result;
+            return this.headers;
         }
         public ColumnMap GetResponseParams()
         {
-            ColumnMap result = this.responseParams;
-            return result;
+            return this.responseParams;
         }
         public string GetJwtAssertionType()
         {
-            string result = this.jwtAssertionType;
-            return result;
+            return this.jwtAssertionType;
         }
         public bool IsExtraLogging()
         {
-            bool result = this.extraLogging;
-            return result;
+            return this.extraLogging;
         }
 
         public ColumnMap GetAdditionalParameters()
         {
-            ColumnMap result = this.additionalParameters;
-            return result;
+            return this.additionalParameters;
         }
         public string GetLegacyOption()
         {
-            string result = this.legacyOption;
-            return result;
+            return this.legacyOption;
         }
         public void SetLegacyOption(string value)
         {
@@ -462,8 +437,7 @@ namespace RssDataProvider
         }
         public bool IsOAuthUseJwt()
         {
-            bool result = this.useJwt;
-            return result;
+            return this.useJwt;
         }
         public void SetUseJwt(bool value)
         {
@@ -472,8 +446,7 @@ namespace RssDataProvider
 
         public string GetJwtIssuer()
         {
-            string result = this.jwtIssuer;
-            return result;
+            return this.jwtIssuer;
         }
         public void SetJwtIssuer(string value)
         {
@@ -486,8 +459,7 @@ namespace RssDataProvider
         }
         public string GetJwtSubject()
         {
-            string result = this.jwtSubject;
-            return result;
+            return this.jwtSubject;
         }
         public void SetJwtSubject(string value)
         {
@@ -500,18 +472,15 @@ namespace RssDataProvider
         }
         public ColumnMap GetExtraParams()
         {
-            ColumnMap result = this.extraParams;
-            return result;
+            return this.extraParams;
         }
         public ColumnMap GetExtraHeaders()
         {
-            ColumnMap result = this.extraHeaders;
-            return result;
+            return this.extraHeaders;
         }
         public string GetJwtAudience()
         {
-            string result = this.jwtAudience;
-            return result;
+            return this.jwtAudience;
         }
         public void SetJwtAudience(string value)
         {
@@ -525,8 +494,7 @@ namespace RssDataProvider
 
         public string GetJwtScope()
         {
-            string result = this.jwtScope;
-            return result;
+            return this.jwtScope;
         }
         public void SetJwtScope(string value)
         {
@@ -539,8 +507,7 @@ namespace RssDataProvider
         }
         public string GetJwtSignatureAlgorithm()
         {
-            string result = this.jwtSignatureAlgorithm;
-            return result;
+            return this.jwtSignatureAlgorithm;
         }
         public void SetJwtSignatureAlgorithm(string value)
         {
@@ -562,8 +529,7 @@ namespace RssDataProvider
         }
         public int GetJwtValidityTime()
         {
-            int result = this.jwtValidityTime;
-            return result;
+            return this.jwtValidityTime;
         }
         public void SetJwtValidityTime(int expTime)
         {
@@ -571,8 +537,7 @@ namespace RssDataProvider
         }
         public string GetJwtCertStore()
         {
-            string result = this.jwtCertStore;
-            return result;
+            return this.jwtCertStore;
         }
         public void SetJwtCertStore(string value)
         {
@@ -585,8 +550,7 @@ namespace RssDataProvider
         }
         public int GetJwtCertStoreType()
         {
-            int result = this.jwtCertStoreType;
-            return result;
+            return this.jwtCertStoreType;
         }
         public void SetJwtCertStoreType(int value)
         {
@@ -608,8 +572,7 @@ namespace RssDataProvider
         }
         public string GetJwtCertStorePassword()
         {
-            string result = this.jwtCertStorePassword;
-            return result;
+            return this.jwtCertStorePassword;
         }
         public void SetJwtCertStorePassword(string value)
         {
@@ -622,8 +585,7 @@ namespace RssDataProvider
         }
         public string GetJwtCertSubject()
         {
-            string result = this.jwtCertSubject;
-            return result;
+            return this.jwtCertSubject;
         }
         public void SetJwtCertSubject(string value)
         {
@@ -636,18 +598,15 @@ namespace RssDataProvider
         }
         public string GetAuthSuccessMessage()
         {
-            string result = this.authSuccessMessage;
-            return result;
+            return this.authSuccessMessage;
         }
         public string GetAuthFailureMessage()
         {
-            string result = this.authFailureMessage;
-            return result;
+            return this.authFailureMessage;
         }
         public string GetOtherOptions()
         {
-            string result = this.otherOptions;
-            return result;
+            return this.otherOptions;
         }
         public void SetOtherOptions(string value)
         {
@@ -655,8 +614,7 @@ namespace RssDataProvider
         }
         public string GetRefreshToken()
         {
-            string result = this.refreshToken;
-            return result;
+            return this.refreshToken;
         }
         public void SetRefreshToken(string value)
         {
@@ -669,8 +627,7 @@ namespace RssDataProvider
 
         public string GetLogFile()
         {
-            string result = this.logFile;
-            return result;
+            return this.logFile;
         }
         public void SetLogFile(string value)
         {
@@ -678,8 +635,7 @@ namespace RssDataProvider
         }
         public string GetVerbosity()
         {
-            string result = this.verbosity;
-            return result;
+            return this.verbosity;
         }
         public void SetVerbosity(string value)
         {
@@ -687,8 +643,7 @@ namespace RssDataProvider
         }
         public bool IsHideRequestFromLogFile()
         {
-            bool result = this.hideRequestFromLogFile;
-            return result;
+            return this.hideRequestFromLogFile;
         }
         public void SetHideRequestFromLogFile(bool value)
         {
@@ -696,8 +651,7 @@ namespace RssDataProvider
         }
         public int GetWebServerTimeout()
         {
-            int result = this.webServerTimeout;
-            return result;
+            return this.webServerTimeout;
         }
         public void SetWebServerTimeout(int value)
         {
@@ -705,8 +659,7 @@ namespace RssDataProvider
         }
         public string GetSslCert()
         {
-            string result = this.sslCert;
-            return result;
+            return this.sslCert;
         }
         public void SetSslCert(string value)
         {
@@ -714,8 +667,7 @@ namespace RssDataProvider
         }
         public string GetFirewallServer()
         {
-            string result = this.firewallServer;
-            return result;
+            return this.firewallServer;
         }
         public void SetFirewallServer(string value)
         {
@@ -723,8 +675,7 @@ namespace RssDataProvider
         }
         public string GetFirewallType()
         {
-            string result = this.firewallType;
-            return result;
+            return this.firewallType;
         }
         public void SetFirewallType(string value)
         {
@@ -732,8 +683,7 @@ namespace RssDataProvider
         }
         public string GetFirewallUser()
         {
-            string result = this.firewallUser;
-            return result;
+            return this.firewallUser;
         }
         public void SetFirewallUser(string value)
         {
@@ -741,8 +691,7 @@ namespace RssDataProvider
         }
         public string GetFirewallPassword()
         {
-            string result = this.firewallPassword;
-            return result;
+            return this.firewallPassword;
         }
         public void SetFirewallPassword(string value)
         {
@@ -750,8 +699,7 @@ namespace RssDataProvider
         }
         public string GetFirewallPort()
         {
-            string result = this.firewallPort;
-            return result;
+            return this.firewallPort;
         }
         public void SetFirewallPort(string value)
         {
@@ -759,8 +707,7 @@ namespace RssDataProvider
         }
         public string GetProxyAuto()
         {
-            string result = this.proxyAuto;
-            return result;
+            return this.proxyAuto;
         }
         public void SetProxyAuto(string value)
         {
@@ -768,8 +715,7 @@ namespace RssDataProvider
         }
         public string GetProxyOption()
         {
-            string result = this.proxyOption;
-            return result;
+            return this.proxyOption;
         }
         public void SetProxyOption(string value)
         {
@@ -777,8 +723,7 @@ namespace RssDataProvider
         }
         public string GetProxySslType()
         {
-            string result = this.proxySslType;
-            return result;
+            return this.proxySslType;
         }
         public void SetProxySslType(string value)
         {
@@ -786,8 +731,7 @@ namespace RssDataProvider
         }
         public string GetProxyServer()
         {
-            string result = this.proxyServer;
-            return result;
+            return this.proxyServer;
         }
         public void SetProxyServer(string value)
         {
@@ -795,8 +739,7 @@ namespace RssDataProvider
         }
         public string GetProxyUser()
         {
-            string result = this.proxyUser;
-            return result;
+            return this.proxyUser;
         }
         public void SetProxyUser(string value)
         {
@@ -804,8 +747,7 @@ namespace RssDataProvider
         }
         public string GetProxyPassword()
         {
-            string result = this.proxyPassword;
-            return result;
+            return this.proxyPassword;
         }
         public void SetProxyPassword(string value)
         {
@@ -813,8 +755,7 @@ namespace RssDataProvider
         }
         public string GetProxyPort()
         {
-            string result = this.proxyPort;
-            return result;
+            return this.proxyPort;
         }
         public void SetProxyPort(string value)
         {
@@ -822,8 +763,7 @@ namespace RssDataProvider
         }
         public string GetRecordToFile()
         {
-            string result = this.recordToFile;
-            return result;
+            return this.recordToFile;
         }
         public void SetRecordToFile(string value)
         {
@@ -976,33 +916,27 @@ namespace RssDataProvider
 
         public byte[] GetPayload()
         {
-            byte[] result = this.payload;
-            return result;
+            return this.payload;
         }
         public string GetResponseBody()
         {
-            string result = this.responseBody;
-            return result;
+            return this.responseBody;
         }
         public string GetRedirectUri()
         {
-            string result = this.redirectUri;
-            return result;
+            return this.redirectUri;
         }
         public string GetRequestMethod()
         {
-            string result = this.requestMethod;
-            return result;
+            return this.requestMethod;
         }
         public string GetRequestPath()
         {
-            string result = this.requestPath;
-            return result;
+            return this.requestPath;
         }
         public ConfigSource GetSettingsSource()
         {
-            ConfigSource result = this.settingsSource;
-            return result;
+            return this.settingsSource;
         }
         public void SetSettingsSource(ConfigSource cfg)
         {
@@ -1010,8 +944,7 @@ namespace RssDataProvider
         }
         public bool IsSignatureEnabled()
         {
-            bool result = this.signatureEnabled;
-            return result;
+            return this.signatureEnabled;
         }
     }
 
@@ -1066,20 +999,17 @@ namespace RssDataProvider
                     text = sVal;
                 }
             }
-            string result = text;
-            return result;
+            return text;
         }
 
         public static string FormatMessage(string message, params object[] args)
         {
-            string result = ExceptionFactory.h(OAuthMessages.Instance, message, args);
-            return result;
+            return ExceptionFactory.h(OAuthMessages.Instance, message, args);
         }
 
         public static CacheException CreateOAuthException(string code, string message, params object[] args)
         {
-            CacheException result = ExceptionFactory.u(OAuthMessages.Instance, code, message, args);
-            return result;
+            return ExceptionFactory.u(OAuthMessages.Instance, code, message, args);
         }
     }
 }
