@@ -86,18 +86,15 @@ namespace RssDataProvider {
         }
 
         public EvdeFen.Sql.ComparisonType GetOperator() {
-            EvdeFen.Sql.ComparisonType result = this.comparisonType;
-            return result;
+            return this.comparisonType;
         }
 
         public bool HasSubquery() {
-            bool result = this.D() is EvdeFen.Sql.SqlConditionInSelect;
-            return result;
+            return this.D() is EvdeFen.Sql.SqlConditionInSelect;
         }
 
         public bool IsInOperator() {
-            bool result = this.comparisonType == EvdeFen.Sql.ComparisonType.IN;
-            return result;
+            return this.comparisonType == EvdeFen.Sql.ComparisonType.IN;
         }
 
         public override void Apply(IQueryContext context) {
@@ -114,23 +111,19 @@ namespace RssDataProvider {
         }
 
         public override bool IsTerminal() {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public override bool RequiresNullCheck() {
-            bool result = base.RequiresNullCheck() || this.nullCheckRequired;
-            return result;
+            return base.RequiresNullCheck() || this.nullCheckRequired;
         }
 
         public override bool HasTableAlias() {
-            bool result = this.tableAlias != null || base.HasTableAlias();
-            return result;
+            return this.tableAlias != null || base.HasTableAlias();
         }
 
         public override string GetTableAlias() {
-            string result = this.tableAlias;
-            return result;
+            return this.tableAlias;
         }
 
         internal FilterResult Translate(IBuildContext context, bool isFinal, EvdeFen.Sql.SqlTable table) {
@@ -253,13 +246,11 @@ namespace RssDataProvider {
         }
 
         protected override IValue CompareValues(IValue left, IValue right) {
-            IValue result = this.strategy.Compare(left, right);
-            return result;
+            return this.strategy.Compare(left, right);
         }
 
         protected override IValue EvaluateComparison(IValue left, IValue right) {
-            IValue result = this.CompareValues(left, right);
-            return result;
+            return this.CompareValues(left, right);
         }
 
         private static char EscapeChar = '\\';
@@ -278,8 +269,7 @@ namespace RssDataProvider {
             protected abstract MatchResult ComputeResult(IValue left, IValue right);
 
             protected virtual bool IsNullOperand(IValue left, IValue right) {
-                bool result = left.OW() || right.OW();
-                return result;
+                return left.OW() || right.OW();
             }
 
             public ComparisonResult Compare(IValue left, IValue right) {
@@ -305,43 +295,37 @@ namespace RssDataProvider {
 
         private sealed class GreaterThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) > 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) > 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class GreaterOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) >= 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) >= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class EqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) == 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) == 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class NotEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) == 0 ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.JS(right) == 0 ? MatchResult.I : MatchResult.g;
             }
         }
 
         private sealed class LessThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) < 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) < 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class LessOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) <= 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) <= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -351,8 +335,7 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class IsNullStrategy : SqlCriteriaFilter.EqualStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
         }
 
@@ -361,8 +344,7 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class IsNotNullStrategy : SqlCriteriaFilter.NotEqualStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
         }
 
@@ -374,8 +356,7 @@ namespace RssDataProvider {
             private System.Text.RegularExpressions.Regex pattern;
 
             private string EscapeRegex(string text) {
-                string result = SqlCriteriaFilter.SpecialCharacters.Replace(text, "\\$0");
-                return result;
+                return SqlCriteriaFilter.SpecialCharacters.Replace(text, "\\$0");
             }
 
             /// <summary>
@@ -427,13 +408,11 @@ namespace RssDataProvider {
             /// in ConfigureParameters.
             /// </summary>
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = left.OW();
-                return result;
+                return left.OW();
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = this.pattern.IsMatch(left.Oy().ToString()) ? MatchResult.g : MatchResult.I;
-                return result;
+                return this.pattern.IsMatch(left.Oy().ToString()) ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -443,8 +422,7 @@ namespace RssDataProvider {
         /// </summary>
         private class InListStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
 
             protected virtual bool ContainsValue(IValue value, IValue list) {
@@ -473,8 +451,7 @@ namespace RssDataProvider {
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.OW() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.OW() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 
@@ -484,28 +461,24 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class InSubqueryStrategy : SqlCriteriaFilter.InListStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = right.OW();
-                return result;
+                return right.OW();
             }
 
             protected override bool ContainsValue(IValue value, IValue list) {
-                bool result = ((IValueSet)list).u(value);
-                return result;
+                return ((IValueSet)list).u(value);
             }
         }
 
         private sealed class NotInListStrategy : SqlCriteriaFilter.InListStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
                 // Same left test as InListStrategy, with the membership result inverted.
-                MatchResult result = left.OW() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.OW() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 
         private sealed class PassThroughStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = MatchResult.x;
-                return result;
+                return MatchResult.x;
             }
         }
     }
