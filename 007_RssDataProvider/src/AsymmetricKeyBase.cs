@@ -22,20 +22,17 @@ namespace RssDataProvider
 
 		public IPrivateKey GetPrivateKey()
 		{
-			IPrivateKey result = PrivateKey;
-			return result;
+			return PrivateKey;
 		}
 
 		public IPublicKey GetPublicKey()
 		{
-			IPublicKey result = PublicKey;
-			return result;
+			return PublicKey;
 		}
 
 		public int GetAlgorithmId()
 		{
-			int result = AlgorithmId;
-			return result;
+			return AlgorithmId;
 		}
 
 		/// <summary>

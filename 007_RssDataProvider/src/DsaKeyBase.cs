@@ -63,8 +63,7 @@ namespace RssDataProvider
 		public override int GetKeySize()
 		{
 			// The key size is the bit length of p, or 0 when p is unset.
-			int result = (PrimeP != null) ? PrimeP.b() : 0;
-			return result;
+			return (PrimeP != null) ? PrimeP.b() : 0;
 		}
 	}
 }

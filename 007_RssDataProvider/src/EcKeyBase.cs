@@ -69,8 +69,7 @@ namespace RssDataProvider
 		{
 			// Prefers the bit length of the scalar, then of x. Either may be shorter than the
 			// curve when leading bits are zero.
-			int result = (PrivateScalar != null) ? PrivateScalar.b() : ((PublicX != null) ? PublicX.b() : 0);
-			return result;
+			return (PrivateScalar != null) ? PrivateScalar.b() : ((PublicX != null) ? PublicX.b() : 0);
 		}
 
 		/// <summary>
@@ -83,8 +82,7 @@ namespace RssDataProvider
 			writer.N((byte)4);
 			writer.u(KeyComponents.D(x, EcCurveUtilities.Q(curveBits)));
 			writer.u(KeyComponents.D(y, EcCurveUtilities.Q(curveBits)));
-			byte[] result = writer.o();
-			return result;
+			return writer.o();
 		}
 
 		/// <summary>

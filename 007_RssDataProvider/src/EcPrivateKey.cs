@@ -26,8 +26,7 @@ namespace RssDataProvider
 
 		public KeyInteger GetPublicX()
 		{
-			KeyInteger result = PublicX;
-			return result;
+			return PublicX;
 		}
 
 		/// <summary>
@@ -45,14 +44,12 @@ namespace RssDataProvider
 			encoder.I.F = KeyComponents.D(PublicY.s(), EcCurveUtilities.Q(curveBits));
 			encoder.I.S = KeyComponents.D(PrivateScalar.s(), EcCurveUtilities.Q(curveBits));
 			byte[] array2 = encoder.Kv();
-			byte[] result = array2;
-			return result;
+			return array2;
 		}
 
 		public EcDomainParameters GetCurve()
 		{
-			EcDomainParameters result = curveParameters;
-			return result;
+			return curveParameters;
 		}
 	}
 }

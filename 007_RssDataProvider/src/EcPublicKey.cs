@@ -22,8 +22,7 @@ namespace RssDataProvider
 
 		public EcPoint GetPublicPoint()
 		{
-			EcPoint result = publicPoint;
-			return result;
+			return publicPoint;
 		}
 
 		/// <summary>
@@ -37,14 +36,12 @@ namespace RssDataProvider
 			encoder.n = curveOid;
 			encoder.X = point;
 			byte[] array = encoder.Kv();
-			byte[] result = array;
-			return result;
+			return array;
 		}
 
 		public EcDomainParameters GetCurve()
 		{
-			EcDomainParameters result = curveParameters;
-			return result;
+			return curveParameters;
 		}
 
 		/// <summary>

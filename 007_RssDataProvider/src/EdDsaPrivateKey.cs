@@ -23,8 +23,7 @@ namespace RssDataProvider
 
 		public int GetLength()
 		{
-			int result = (privateKeyBytes == null) ? 0 : privateKeyBytes.Length;
-			return result;
+			return (privateKeyBytes == null) ? 0 : privateKeyBytes.Length;
 		}
 
 		/// <summary>
@@ -36,20 +35,17 @@ namespace RssDataProvider
 			encoder.K = EdDsaKeyBase.CurveOid(curve.GetCurveId());
 			encoder.D = privateKeyBytes;
 			encoder.o = publicKeyBytes;
-			byte[] result = encoder.Kv();
-			return result;
+			return encoder.Kv();
 		}
 
 		public byte[] GetPrivateKeyBytes()
 		{
-			byte[] result = privateKeyBytes;
-			return result;
+			return privateKeyBytes;
 		}
 
 		public EdwardsCurve GetEdCurve()
 		{
-			EdwardsCurve result = curve;
-			return result;
+			return curve;
 		}
 	}
 }

@@ -20,8 +20,7 @@ namespace RssDataProvider
 		/// </summary>
 		public int GetLength()
 		{
-			int result = (keyBytes == null) ? 0 : keyBytes.Length;
-			return result;
+			return (keyBytes == null) ? 0 : keyBytes.Length;
 		}
 
 		public byte[] EncodeToBytes()
@@ -29,20 +28,17 @@ namespace RssDataProvider
 			SshEdPublicKeyEncoder encoder = new SshEdPublicKeyEncoder();
 			encoder.V = EdDsaKeyBase.CurveOid(curve.GetCurveId());
 			encoder.x = keyBytes;
-			byte[] result = encoder.Kv();
-			return result;
+			return encoder.Kv();
 		}
 
 		public EdwardsCurve GetEdCurve()
 		{
-			EdwardsCurve result = curve;
-			return result;
+			return curve;
 		}
 
 		public byte[] GetPublicKeyBytes()
 		{
-			byte[] result = keyBytes;
-			return result;
+			return keyBytes;
 		}
 
 		/// <summary>

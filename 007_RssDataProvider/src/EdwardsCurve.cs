@@ -18,8 +18,7 @@ namespace RssDataProvider
 
 		public int GetCurveId()
 		{
-			int result = curveId;
-			return result;
+			return curveId;
 		}
 	}
 }

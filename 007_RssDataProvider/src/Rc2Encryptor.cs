@@ -18,8 +18,7 @@ namespace RssDataProvider
             ((Rc2Algorithm)symmetricAlgorithm).KeySize = e;
             symmetricAlgorithm.Padding = PaddingMode.PKCS7;
             cryptoTransform = symmetricAlgorithm.CreateEncryptor(b, d);
-            byte[] result = cryptoTransform.TransformFinalBlock(a, 0, a.Length);
-            return result;
+            return cryptoTransform.TransformFinalBlock(a, 0, a.Length);
         }
     }
 }

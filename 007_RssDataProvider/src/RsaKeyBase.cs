@@ -94,8 +94,7 @@ namespace RssDataProvider
 		public override int GetKeySize()
 		{
 			// Reports 0 when no modulus has been set.
-			int result = (Modulus != null) ? Modulus.b() : 0;
-			return result;
+			return (Modulus != null) ? Modulus.b() : 0;
 		}
 	}
 }

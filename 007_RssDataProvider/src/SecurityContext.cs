@@ -49,8 +49,7 @@ namespace RssDataProvider
 
         public string GetSubject()
         {
-            string result = this.subject;
-            return result;
+            return this.subject;
         }
 
         public void SetSubject(string b)
@@ -60,8 +59,7 @@ namespace RssDataProvider
 
         public string GetAlias()
         {
-            string result = this.alias;
-            return result;
+            return this.alias;
         }
 
         public void SetAlias(string b)
@@ -71,8 +69,7 @@ namespace RssDataProvider
 
         public byte[] GetKey()
         {
-            byte[] result = this.key;
-            return result;
+            return this.key;
         }
 
         public void SetKey(byte[] b)
@@ -82,8 +79,7 @@ namespace RssDataProvider
 
         public string GetIssuer()
         {
-            string result = this.issuer;
-            return result;
+            return this.issuer;
         }
 
         public void SetIssuer(string b)
@@ -93,8 +89,7 @@ namespace RssDataProvider
 
         public string GetSerial()
         {
-            string result = this.serial;
-            return result;
+            return this.serial;
         }
 
         public void SetSerial(string b)
@@ -104,8 +99,7 @@ namespace RssDataProvider
 
         public CertificateBagList GetBags()
         {
-            CertificateBagList result = this.bags;
-            return result;
+            return this.bags;
         }
 
         public void SetBags(CertificateBagList b)
@@ -115,8 +109,7 @@ namespace RssDataProvider
 
         public string GetNonce()
         {
-            string result = this.nonce;
-            return result;
+            return this.nonce;
         }
 
         public void SetNonce(string b)
@@ -126,8 +119,7 @@ namespace RssDataProvider
 
         public string GetDigest()
         {
-            string result = this.digest;
-            return result;
+            return this.digest;
         }
 
         public void SetDigest(string b)
@@ -137,8 +129,7 @@ namespace RssDataProvider
 
         public string GetOwner()
         {
-            string result = this.owner;
-            return result;
+            return this.owner;
         }
 
         public void SetOwner(string b)
@@ -153,8 +144,7 @@ namespace RssDataProvider
 
         public string GetPattern()
         {
-            string result = this.pattern;
-            return result;
+            return this.pattern;
         }
 
         public void SetPattern(string b)
@@ -164,8 +154,7 @@ namespace RssDataProvider
 
         public string GetPrefix()
         {
-            string result = this.prefix;
-            return result;
+            return this.prefix;
         }
 
         public void SetPrefix(string b)
@@ -175,8 +164,7 @@ namespace RssDataProvider
 
         public string GetSource()
         {
-            string result = this.source;
-            return result;
+            return this.source;
         }
 
         public void SetSource(string b)
@@ -186,8 +174,7 @@ namespace RssDataProvider
 
         public string GetTarget()
         {
-            string result = this.target;
-            return result;
+            return this.target;
         }
 
         public void SetTarget(string b)
@@ -197,8 +184,7 @@ namespace RssDataProvider
 
         public string GetLocation()
         {
-            string result = this.location;
-            return result;
+            return this.location;
         }
 
         public void SetLocation(string b)
@@ -208,8 +194,7 @@ namespace RssDataProvider
 
         public string GetSignature()
         {
-            string result = this.signature;
-            return result;
+            return this.signature;
         }
 
         public void SetSignature(string b)
@@ -219,8 +204,7 @@ namespace RssDataProvider
 
         public string GetLabel()
         {
-            string result = this.label;
-            return result;
+            return this.label;
         }
 
         public void SetLabel(string b)
@@ -235,8 +219,7 @@ namespace RssDataProvider
 
         public bool GetIsEnabled()
         {
-            bool result = this.isEnabled;
-            return result;
+            return this.isEnabled;
         }
 
         public void SetIsEnabled(bool b)

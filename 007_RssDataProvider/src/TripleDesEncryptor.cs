@@ -14,8 +14,7 @@ namespace RssDataProvider
             byte[] array = new byte[d.Length];
             Array.Copy(d, 0, array, 0, d.Length);
             cryptoTransform = symmetricAlgorithm.CreateEncryptor(b, array);
-            byte[] result = cryptoTransform.TransformFinalBlock(a, 0, a.Length);
-            return result;
+            return cryptoTransform.TransformFinalBlock(a, 0, a.Length);
         }
     }
 }

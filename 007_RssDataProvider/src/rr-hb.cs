@@ -173,8 +173,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new ContentInfo();
-            return result;
+            return new ContentInfo();
         }
     }
 
@@ -202,8 +201,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new SafeContents();
-            return result;
+            return new SafeContents();
         }
     }
 
@@ -365,8 +363,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new AttributePair();
-            return result;
+            return new AttributePair();
         }
     }
 
