@@ -22,8 +22,7 @@ namespace RssDataProvider
 
     public OAuthContext GetContext()
     {
-      OAuthContext result = context;
-      return result;
+      return context;
     }
     public void SetRunning(bool flag)
     {
@@ -31,8 +30,7 @@ namespace RssDataProvider
     }
     public bool IsRunning()
     {
-      bool result = this.running;
-      return result;
+      return this.running;
     }
     /// <summary>
     /// Listen for connections/requests
@@ -60,8 +58,7 @@ namespace RssDataProvider
     }
     public int GetTimeout()
     {
-      int result = this.httpServer.C();
-      return result;
+      return this.httpServer.C();
     }
     public void SetRootUrl(string url)
     {
@@ -69,18 +66,15 @@ namespace RssDataProvider
     }
     public string GetLocalAddress()
     {
-      string result = this.httpServer.W();
-      return result;
+      return this.httpServer.W();
     }
     public bool IsResponseSent()
     {
-      bool result = this.responseSent;
-      return result;
+      return this.responseSent;
     }
     public bool IsListenerOpen()
     {
-      bool result = this.httpServer.H();
-      return result;
+      return this.httpServer.H();
     }
     public void SetMaxConnections(int connectionNum)
     {
@@ -137,8 +131,7 @@ namespace RssDataProvider
 
     public string ReadHeader(string domainname)
     {
-      string result = httpServer.T(domainname);
-      return result;
+      return httpServer.T(domainname);
     }
 
     private string ParseVerifier(string request)

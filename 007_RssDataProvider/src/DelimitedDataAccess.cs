@@ -32,15 +32,13 @@ internal class DelimitedDataAccess : IDataAccess
   }
 
   public DbOption GetDbOption() {
-    DbOption option = _connection.GetDbOption();
-    return option;
+    return _connection.GetDbOption();
   }
 
   public bool GetAutoCommit() {
     // With no next layer there is nothing to commit, so auto-commit is reported as on and
     // transaction calls do nothing.
-    bool ret = _next!=null?_next.GetAutoCommit():true;
-    return ret;
+    return _next!=null?_next.GetAutoCommit():true;
   }
 
   public void SetAutoCommit(bool autoCommit) {
@@ -60,8 +58,7 @@ internal class DelimitedDataAccess : IDataAccess
   }
 
   public int GetIsolationLevel() {
-    int ret = _next!=null?_next.GetIsolationLevel():0;
-    return ret;
+    return _next!=null?_next.GetIsolationLevel():0;
   }
 
   public void SetIsolationLevel(int il) {
@@ -73,13 +70,11 @@ internal class DelimitedDataAccess : IDataAccess
   }
 
   public CatalogInfo[] GetCatalogs() {
-    CatalogInfo[] ret = _next!=null?_next.GetCatalogs():new CatalogInfo[0];
-    return ret;
+    return _next!=null?_next.GetCatalogs():new CatalogInfo[0];
   }
 
   public SchemaInfo[] GetSchemas(string catalog) {
-    SchemaInfo[] ret = _next!=null?_next.GetSchemas(catalog):new SchemaInfo[0];
-    return ret;
+    return _next!=null?_next.GetSchemas(catalog):new SchemaInfo[0];
   }
 
   public TableInfo[] GetTables(string catalog, string schema, string table) {
@@ -98,23 +93,19 @@ internal class DelimitedDataAccess : IDataAccess
 
   public ColumnInfo[] GetColumns(string catalog, string schema, string table) {
     // Columns and indexes are never taken from the next layer; this layer always reports none.
-    ColumnInfo[] ret = new ColumnInfo[0];
-    return ret;
+    return new ColumnInfo[0];
   }
 
   public IndexInfo[] GetIndexes(string catalog, string schema, string table) {
-    IndexInfo[] ret = new IndexInfo[0];
-    return ret;
+    return new IndexInfo[0];
   }
 
   public SpInfo[] GetProcedures(string catalog, string schema, string sp) {
-    SpInfo[] ret = _next!=null?_next.GetProcedures(catalog, schema, sp):new SpInfo[0];
-    return ret;
+    return _next!=null?_next.GetProcedures(catalog, schema, sp):new SpInfo[0];
   }
 
   public SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string sp) {
-    SpParameterInfo[] ret = _next!=null?_next.GetProcedureParameters(catalog, schema, sp):new SpParameterInfo[0];
-    return ret;
+    return _next!=null?_next.GetProcedureParameters(catalog, schema, sp):new SpParameterInfo[0];
   }
 
   /// <summary>
@@ -140,8 +131,7 @@ internal class DelimitedDataAccess : IDataAccess
     }
     // Every statement, whether or not it wrote a line, answers with the same one-column empty
     // result.
-    IResultSet ret = new EmptyResultSet(1);
-    return ret;
+    return new EmptyResultSet(1);
   }
 
   /// <summary>
@@ -224,8 +214,7 @@ internal class DelimitedDataAccess : IDataAccess
     d.Add(r);
     string line = JsonText.Join(d, _delim_str, false);
     writerWrite(line, false);
-    int retVal = 1;
-    return retVal;
+    return 1;
   }
 
   private void writerInit(string file) {

@@ -39,68 +39,57 @@ namespace RssDataProvider
         public string ReadField1()
         {
             // Field 0 is the record start itself and has no reader here.
-            string value = sourceValues[index + 1];
-            return value;
+            return sourceValues[index + 1];
         }
 
         public string ReadField2()
         {
-            string value = sourceValues[index + 2];
-            return value;
+            return sourceValues[index + 2];
         }
 
         public string ReadField3()
         {
-            string value = sourceValues[index + 3];
-            return value;
+            return sourceValues[index + 3];
         }
 
         public string ReadField4()
         {
-            string value = sourceValues[index + 4];
-            return value;
+            return sourceValues[index + 4];
         }
 
         public string ReadField5()
         {
-            string value = sourceValues[index + 5];
-            return value;
+            return sourceValues[index + 5];
         }
 
         public string ReadField6()
         {
-            string value = sourceValues[index + 6];
-            return value;
+            return sourceValues[index + 6];
         }
 
         public string ReadField7()
         {
-            string value = sourceValues[index + 7];
-            return value;
+            return sourceValues[index + 7];
         }
 
         public string ReadField8()
         {
-            string value = sourceValues[index + 8];
-            return value;
+            return sourceValues[index + 8];
         }
 
         public string ReadField9()
         {
-            string value = sourceValues[index + 9];
-            return value;
+            return sourceValues[index + 9];
         }
 
         public string ReadField10()
         {
-            string value = sourceValues[index + 10];
-            return value;
+            return sourceValues[index + 10];
         }
 
         public string ReadField11()
         {
-            string value = sourceValues[index + 11];
-            return value;
+            return sourceValues[index + 11];
         }
 
         private bool FindNextRecord()

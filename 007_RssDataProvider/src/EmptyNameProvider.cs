@@ -10,8 +10,7 @@ internal class EmptyNameProvider : NameProviderBase
   /// Always an empty array, whatever arguments are given, so no names are ever offered.
   /// </summary>
   public string[] GetNames(string catalog, string schema, string table) {
-    string[] names = new string[0];
-    return names;
+    return new string[0];
   }
 }
 

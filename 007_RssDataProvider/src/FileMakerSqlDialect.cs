@@ -17,20 +17,17 @@ namespace RssDataProvider
 			IConnectionSettings settings = atj;
 			// The connection keys here are Database and Server only.
 			settings.l = new string[] {"Database", "Server"};
-			IConnectionSettings result = atj;
-			return result;
+			return atj;
 		}
 		/// <summary>
 		/// Returns an empty array, so no catalogs are ever listed; GetSchemas does the same for
 		/// schemas.
 		/// </summary>
 		public override CatalogInfo[] GetCatalogs() {
-			CatalogInfo[] catalogs = new CatalogInfo[0];
-			return catalogs;
+			return new CatalogInfo[0];
 		}
 		public override SchemaInfo[] GetSchemas(string catalog) {
-			SchemaInfo[] schemas = new SchemaInfo[0];
-			return schemas;
+			return new SchemaInfo[0];
 		}
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			// Summary and Calculated fields are marked read-only (1) and every other field class
@@ -42,8 +39,7 @@ namespace RssDataProvider
 				query += " WHERE TableName = '" + table.Replace("'", "''") + "'";
 			}
 			IRecordSource source = o(query, new QueryParameterCollection());
-			ColumnInfo[] columns = E(source, new ItemList<string>(), catalog, schema, table);
-			return columns;
+			return E(source, new ItemList<string>(), catalog, schema, table);
 		}
 		public override string RenderStatement(SqlStatement statement) {
 			if(statement is SqlSelectStatement) {
@@ -134,16 +130,13 @@ namespace RssDataProvider
 			}
 		}
 		protected internal override string GetProductName() {
-			string name = "FileMaker";
-			return name;
+			return "FileMaker";
 		}
 		protected internal override ITypeAdapter CreateTypeAdapter(string typeName, string nativeType, ColumnMap<string, string> properties) {
-			ITypeAdapter adapter = ITypeAdapter.M(G);
-			return adapter;
+			return ITypeAdapter.M(G);
 		}
 		protected internal override ColumnDescriptor CreateDescriptor() {
-			ColumnDescriptor descriptor = new ColumnDescriptor(this, false, false);
-			return descriptor;
+			return new ColumnDescriptor(this, false, false);
 		}
 		protected internal override object ReadBinaryValue(IDataReader reader, int ordinal, int dataType) {
 			// Reads the column in 4096-byte chunks, moving the offset forward until GetBytes
@@ -172,15 +165,13 @@ namespace RssDataProvider
 			return base.ReadBinaryValue(reader, ordinal, dataType);
 		}
 		protected internal override string GetTableSuffix(ColumnMap<string, string> properties) {
-			string suffix = null;
-			return suffix;
+			return null;
 		}
 		/// <summary>
 		/// Values are passed through as they are, whatever the size or type.
 		/// </summary>
 		protected internal override object ConvertValue(object value, int size, int dataType) {
-			object result = value;
-			return result;
+			return value;
 		}
 		protected internal override RebuildOptions CreateRebuildOptions() {
 			RebuildOptions options = base.CreateRebuildOptions();
@@ -189,8 +180,7 @@ namespace RssDataProvider
 			options.SetParaNamePattern("?");
 			options.SetUseLimit(false);
 			options.SetUseOffset(false);
-			RebuildOptions result = options;
-			return result;
+			return options;
 		}
 	}
 }

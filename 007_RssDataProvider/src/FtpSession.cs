@@ -1006,8 +1006,7 @@ internal sealed class FtpSession : FtpClientBase {
 	} // method _issueCommand
 
     protected internal override String eA(byte[] buffer, int offset, int length) {
-      String text = l.r(buffer, offset, length);
-			return text;
+      return l.r(buffer, offset, length);
 		}
 
 	private void HandleResponse(bool acceptPreliminary)

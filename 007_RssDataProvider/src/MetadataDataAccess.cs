@@ -2200,14 +2200,12 @@ namespace RssDataProvider {
        /// </summary>
        private bool IsConfigEnabled(string name)
        {
-            bool enabled = con.GetConfigAsBoolean(name);
-            return enabled;
+            return con.GetConfigAsBoolean(name);
        }
 
        private static string GetSQLCap()
        {
-           String sqlcap = ProviderInfo.GetSupportedOperations();
-            return sqlcap;
+           return ProviderInfo.GetSupportedOperations();
        }
 
        /// <summary>
@@ -2230,8 +2228,7 @@ namespace RssDataProvider {
         {
             dupd = true;
         }
-        string isupdateable = JsonText.ToBoolean(info.GetExtraInfo("IsUpdateable"), dupd) == true ? "true" : "false";
-        return isupdateable;
+        return JsonText.ToBoolean(info.GetExtraInfo("IsUpdateable"), dupd) == true ? "true" : "false";
        }
 
        private static string[] GetSupportedOperators()
@@ -2342,8 +2339,7 @@ namespace RssDataProvider {
 
     private String GetLikelyValue(SqlQueryStatement query, String name, QueryParameterCollection parms)
     {
-        String value = GetLikelyValue(query, name, parms, false);
-        return value;
+        return GetLikelyValue(query, name, parms, false);
     }
 
     /// <summary>

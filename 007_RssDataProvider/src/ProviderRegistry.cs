@@ -26,8 +26,7 @@ namespace RssDataProvider
                 NullCachingQueue eg = new NullCachingQueue(p0, p2);
                 TableMapper z = new TableMapper(p0, eg);
                 LinqToRSSResources di = new LinqToRSSResources(p0, z);
-                IDataAccess bh = di;
-                return bh;
+                return di;
             }
             else
             {

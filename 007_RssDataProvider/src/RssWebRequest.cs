@@ -82,8 +82,7 @@ namespace RssDataProvider {
         }
 
         public static int NextId() {
-            int id = System.Threading.Interlocked.Increment(ref lastId);
-            return id;
+            return System.Threading.Interlocked.Increment(ref lastId);
         }
 
         /// <summary>
@@ -266,8 +265,7 @@ namespace RssDataProvider {
         /// </para>
         /// </summary>
         public string GetKey() {
-            string result = this.key;
-            return result;
+            return this.key;
         }
 
         /// <summary>
@@ -458,8 +456,7 @@ namespace RssDataProvider {
                 }
             }
 
-            PooledConnection result = connection;
-            return result;
+            return connection;
         }
 
         private void Close(PooledConnection connection) {
@@ -479,8 +476,7 @@ namespace RssDataProvider {
             // TakeConnection counts it at once; the check and this increment are not atomic, so
             // concurrent callers can briefly exceed maxConnections.
             System.Threading.Interlocked.Increment(ref openCount);
-            PooledConnection connection = new PooledConnection(this.GetKey(), ConnectionPoolRegistry.NextId());
-            return connection;
+            return new PooledConnection(this.GetKey(), ConnectionPoolRegistry.NextId());
         }
     }
 
@@ -541,8 +537,7 @@ namespace RssDataProvider {
         }
 
         public string GetMessage() {
-            string result = this.message.ToString();
-            return result;
+            return this.message.ToString();
         }
 
         /// <summary>

@@ -65,8 +65,7 @@ namespace RssDataProvider
             {
                 this.Grow();
             }
-            string result = a;
-            return result;
+            return a;
         }
 
         private void Grow()

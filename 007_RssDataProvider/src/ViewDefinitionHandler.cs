@@ -25,8 +25,7 @@ internal sealed class ViewDefinitionHandler : TableMetadataHandler
   /// </summary>
   public override string[] GetNames(string type) {
     initialize();
-    string[] ret = _names;
-    return ret;
+    return _names;
   }
 
   public override ColumnInfo[] GetColumnInfo(string view) {

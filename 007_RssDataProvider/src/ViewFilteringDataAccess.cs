@@ -84,8 +84,7 @@ internal class ViewFilteringDataAccess : ProxyIDataAccess
     if (_next != null) {
       list.AddRange(_next.GetViews(catalog, schema, view));
     }
-    TableInfo[] ret = list.ToArray();
-    return ret;
+    return list.ToArray();
   }
 
   public override IResultSet ExecuteQuery(SQLQuery q, QueryParameterCollection parameters, int pageSize) {
@@ -98,8 +97,7 @@ internal class ViewFilteringDataAccess : ProxyIDataAccess
       qry.SetQuery(q.GetQuery());
       qry.SetMode(1);
       qry.Prepare();
-      IResultSet ret = qry.Execute(parameters);
-      return ret;
+      return qry.Execute(parameters);
     }
     return base.ExecuteQuery(q, parameters, pageSize);
   }

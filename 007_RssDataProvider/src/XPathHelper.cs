@@ -632,8 +632,7 @@ namespace RssDataProvider
 
         private static StringList<XPathNode> ParsePath(string b)
         {
-            StringList<XPathNode> d = ParsePath(b, null);
-            return d;
+            return ParsePath(b, null);
         }
 
         /// <summary>

@@ -6,8 +6,7 @@ namespace RssDataProvider
 	{
 		public string GetDescription()
 		{
-			string info = "<mirorel:info desc='Puts values to an XML document. '> " + "<input name='uri' desc='An XML file URI. ' />" + "<input name='handle' desc='The handle of the specified XML reader.' />" + "<input name='type' desc='The input type.' values='ELEMENT,ENDELEMENT,ATTRIBUTE,STRING,EVDEFEN,COMMENT,RAW' default='ELEMENT'/>" + "<input name='name#' desc='The name of the ELEMENT or ATTRIBUTE.'/>" + "<input name='value#' desc='The value of the ELEMENT or ATTRIBUTE.  Or, the value of the EVDEFEN, COMMENT, or RAW type.  A value of ELEMENT means a simple XML element with no attributes and the specified value between the opening and closing tags.'/>" + "<input name='namespace#' desc='The namespace of the ELEMENT or ATTRIBUTE.'/>" + "<output name='edi:warning#' desc='The warnings from the specified XML writer.' />" + "</mirorel:info>";
-			return info;
+			return "<mirorel:info desc='Puts values to an XML document. '> " + "<input name='uri' desc='An XML file URI. ' />" + "<input name='handle' desc='The handle of the specified XML reader.' />" + "<input name='type' desc='The input type.' values='ELEMENT,ENDELEMENT,ATTRIBUTE,STRING,EVDEFEN,COMMENT,RAW' default='ELEMENT'/>" + "<input name='name#' desc='The name of the ELEMENT or ATTRIBUTE.'/>" + "<input name='value#' desc='The value of the ELEMENT or ATTRIBUTE.  Or, the value of the EVDEFEN, COMMENT, or RAW type.  A value of ELEMENT means a simple XML element with no attributes and the specified value between the opening and closing tags.'/>" + "<input name='namespace#' desc='The namespace of the ELEMENT or ATTRIBUTE.'/>" + "<output name='edi:warning#' desc='The warnings from the specified XML writer.' />" + "</mirorel:info>";
 		}
 
 		public void Execute(ConfigSource p)

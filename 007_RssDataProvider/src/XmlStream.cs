@@ -700,8 +700,7 @@ namespace RssDataProvider
 				}
 			 }
 
-			 bool msg = xpqSlashCnt == erSlashCnt;
-			 return msg;
+			 return xpqSlashCnt == erSlashCnt;
 		 }
 
 		public static int DEFAULT_XML_FLATTENED_FIELD_LIMIT = RowTable.f;

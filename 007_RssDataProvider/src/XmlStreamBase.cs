@@ -230,8 +230,7 @@ namespace RssDataProvider
 
 			public  string GetName(int index)
 			{
-				string msg = name[index];
-				return msg;
+				return name[index];
 			}
 
 			/// <summary>
@@ -253,14 +252,12 @@ namespace RssDataProvider
 
 			public  int GetIndex(int index)
 			{
-				int msg = iidx[index];
-				return msg;
+				return iidx[index];
 			}
 
 			public  int Count()
 			{
-				int msg = count;
-				return msg;
+				return count;
 			}
 		}
 	}

@@ -55,8 +55,7 @@ namespace RssDataProvider
 
         public string GetIndentString()
         {
-            string result = this.indentString;
-            return result;
+            return this.indentString;
         }
 
         public void SetIndentString(string d)
@@ -66,8 +65,7 @@ namespace RssDataProvider
 
         public string GetNewLine()
         {
-            string result = this.newLine;
-            return result;
+            return this.newLine;
         }
 
         public void SetNewLine(string d)
@@ -77,8 +75,7 @@ namespace RssDataProvider
 
         public bool GetCloseStream()
         {
-            bool result = this.closeStream;
-            return result;
+            return this.closeStream;
         }
 
         public void SetCloseStream(bool d)
@@ -88,8 +85,7 @@ namespace RssDataProvider
 
         public char GetQuoteChar()
         {
-            char result = this.quoteChar;
-            return result;
+            return this.quoteChar;
         }
 
         public void SetQuoteChar(char d)
@@ -284,8 +280,7 @@ namespace RssDataProvider
 
         private bool IsEmpty(string d)
         {
-            bool result = d == null || d.Length == 0;
-            return result;
+            return d == null || d.Length == 0;
         }
 
         private void SplitName(string d, string[] e, string[] aa)
@@ -395,8 +390,7 @@ namespace RssDataProvider
 
         private bool IsXmlPrefix(string d, string e)
         {
-            bool result = d.Equals("xml");
-            return result;
+            return d.Equals("xml");
         }
 
         private void BeginAction(int d)
@@ -640,8 +634,7 @@ namespace RssDataProvider
             d = d.Replace(">", "&gt;");
             d = d.Replace("\"", "&quot;");
             d = d.Replace("'", "&apos;");
-            string result = d;
-            return result;
+            return d;
         }
 
         public override void ReportError(int d, string e)
