@@ -7,12 +7,11 @@ namespace GoogleCalendarProvider {
 		public FormulaColumnExpression(SqlFormulaColumn c, IJoinNode colDef, SqlTable t) : base(c, colDef, t) {
 		}
 		
-		protected FormulaColumnExpression(FormulaColumnExpression c) : base((IColumnNode)c) {
+		protected FormulaColumnExpression(FormulaColumnExpression c) : base(c) {
 		}
 		
 		protected override IColumnNodeCopy CreateCopy() {
-			IColumnNodeCopy c = new FormulaColumnExpression(this);
-			return c;
+			return new FormulaColumnExpression(this);
 		}
 		
 		public override ISqlScope RewriteScope(ISqlScope scope) {
@@ -21,13 +20,11 @@ namespace GoogleCalendarProvider {
 			// The column is replaced by the formula column itself, cast from qh, which must return
 			// an SqlFormulaColumn.
 			newCols.Add((SqlFormulaColumn)qh());
-			ISqlScope result = scope.Eh(builder.BuildColumns(newCols));
-			return result;
+			return scope.Eh(builder.BuildColumns(newCols));
 		}
 		
 		public override bool SupportsRewrite() {
-			bool c = true;
-			return c;
+			return true;
 		}
     }
 	
@@ -38,18 +35,15 @@ namespace GoogleCalendarProvider {
 		private ResultState.ResultKind kind;
 		
 		public bool HasKind() {
-			bool c = kind != ResultKind.None;
-			return c;
+			return kind != ResultKind.None;
 		}
 		
 		public bool IsPrimary() {
-			bool c = kind == ResultKind.Primary;
-			return c;
+			return kind == ResultKind.Primary;
 		}
 		
 		public int GetCount() {
-			int c = count;
-			return c;
+			return count;
 		}
 	}
 	
@@ -65,8 +59,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public SimpleList<SqlQueryStatement> GetChildren() {
-			SimpleList<SqlQueryStatement> f = children;
-			return f;
+			return children;
 		}
 		
 		/// <summary>
@@ -76,8 +69,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public override SqlCollection<SqlOrderSpec> GetOrderBy() {
-			SqlCollection<SqlOrderSpec> k = null;
-			return k;
+			return null;
 		}
 		
 		public override void Accept(ISqlQueryVisitor visitor) {
@@ -91,7 +83,7 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 		}
@@ -106,13 +98,12 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 			// The base state is copied after the cloned children are added.
 			copy.Copy(this);
-			object n = copy;
-			return n;
+			return copy;
 		}
     }
 	
@@ -186,8 +177,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		public override ExecutionPlan GetPlan() {
-			ExecutionPlan vp = planOptions;
-			return vp;
+			return planOptions;
 		}
 		
 		private void SetPlanFlag(bool value) {
@@ -207,8 +197,7 @@ namespace GoogleCalendarProvider {
 		
 		protected override ExecutionPlan ResolveScoped(ScopedConnection<EvdeFen.Sql.IDataConnection> scoped, EvdeFen.Sql.IDataConnection s) {
 			scoped.T(GetPlan());
-			ExecutionPlan plan = GetPlan();
-			return plan;
+			return GetPlan();
 		}
 	}
 	
@@ -225,8 +214,7 @@ namespace GoogleCalendarProvider {
 		private static int defaultCacheSize = 150;
 		
 		public override IChainedJoin GetPlan() {
-			IChainedJoin result = join;
-			return result;
+			return join;
 		}
 		
 		internal QueryPlanExecutor(IDataConnection conn, PlanBuilder planBuilder, ExecutionPlan executionPlan) : base(conn) {
@@ -299,29 +287,24 @@ namespace GoogleCalendarProvider {
 		
 		protected virtual int ReadLimit(ScopedConnection<IDataConnection> c) {
 			SqlSelectStatement select = (SqlSelectStatement)(c.x());
-			int limit = select.GetLimit();
-			return limit;
+			return select.GetLimit();
 		}
 		
 		protected virtual int ReadOffset(ScopedConnection<IDataConnection> c) {
 			SqlSelectStatement select = (SqlSelectStatement)(c.x());
-			int offset = select.GetOffset();
-			return offset;
+			return select.GetOffset();
 		}
 		
 		private IChainedJoin CreateJoin(SqlStatement statement, SqlTable table, JoinType joinType) {
-			IChainedJoin result = builder.RF(statement, table, joinType);
-			return result;
+			return builder.RF(statement, table, joinType);
 		}
 		
 		protected override IChainedJoin ResolveScoped(ScopedConnection<IDataConnection> c, IDataConnection s) {
-			IChainedJoin result = CreatePlan(c, s);
-			return result;
+			return CreatePlan(c, s);
 		}
 		
 		protected override IChainedJoin ResolveRequest(ConnectionRequest<IDataConnection> c, IDataConnection s) {
-			IChainedJoin result = null;
-			return result;
+			return null;
 		}
 		
 		protected override void OnInitialize(IDataConnection conn) {
@@ -361,8 +344,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		protected bool IsServerSide(IFunction function) {
-			bool serverSide = (function != null && function.IsServerSideFunction() && !(function is ClientOnlyFunction));
-			return serverSide;
+			return (function != null && function.IsServerSideFunction() && !(function is ClientOnlyFunction));
 		}
 		
 		public RewrittenQuery Rewrite(PlanBuilder builder) {
@@ -394,8 +376,7 @@ namespace GoogleCalendarProvider {
 		}
 		
 		protected override RewrittenQuery CreateResult(PlanBuilder m, SqlQueryStatement c) {
-			RewrittenQuery result = new RewrittenQuery(m, c, subTable);
-			return result;
+			return new RewrittenQuery(m, c, subTable);
 		}
 	}
 	
@@ -409,13 +390,11 @@ namespace GoogleCalendarProvider {
 		private SqlFormulaColumn CreateCountColumn() {
 			SqlCollection<SqlExpression> parameters = new SqlCollection<SqlExpression>();
 			parameters.Add(new SqlWildcardColumn());
-			SqlFormulaColumn column = new SqlFormulaColumn(countFunction, parameters);
-			return column;
+			return new SqlFormulaColumn(countFunction, parameters);
 		}
 		
 		private SqlFormulaColumn GetCountColumn() {
-			SqlFormulaColumn column = CreateCountColumn();
-			return column;
+			return CreateCountColumn();
 		}
 		
 		/// <summary>
@@ -471,11 +450,11 @@ namespace GoogleCalendarProvider {
 				criteria = (SqlCriteria)(u);
 				bool skip = (!IsRowCountAggregate(criteria.GetLeft()) || !IsIntegerConstant(criteria.GetRight(), false));
 				if(!skip) {
-					result = new SqlCriteria((SqlExpression)(new SqlGeneralColumn(GetCountColumn().GetAlias())), criteria.GetOperator(), criteria.GetRight());
+					result = new SqlCriteria(new SqlGeneralColumn(GetCountColumn().GetAlias()), criteria.GetOperator(), criteria.GetRight());
 				} else {
 					skip = (!IsRowCountAggregate(criteria.GetRight()) || !IsIntegerConstant(criteria.GetLeft(), false));
 					if(!skip) {
-						result = new SqlCriteria(criteria.GetLeft(), criteria.GetOperator(), (SqlExpression)(new SqlGeneralColumn(GetCountColumn().GetAlias())));
+						result = new SqlCriteria(criteria.GetLeft(), criteria.GetOperator(), new SqlGeneralColumn(GetCountColumn().GetAlias()));
 					} else {
 						result = null;
 					}
@@ -517,7 +496,7 @@ namespace GoogleCalendarProvider {
 				return null;
 			}
 			SqlSelectStatement inner = (SqlSelectStatement)(statement.Clone());
-			SqlTable innerTable = new SqlTable((SqlQueryStatement)(inner), statement.GetTableName(), statement.GetTable().GetAlias());
+			SqlTable innerTable = new SqlTable(inner, statement.GetTableName(), statement.GetTable().GetAlias());
 			SqlCollection<SqlColumn> outerColumns = new SqlCollection<SqlColumn>();
 			foreach (SqlColumn column in statement.GetColumns()) {
 				// Every output column reads the same count alias but keeps its own alias. This is
@@ -628,7 +607,7 @@ namespace GoogleCalendarProvider {
 					partitionQuery.SetColumns(partitionColumns);
 					partitionQuery.SetGroupByClause(partition, false);
 					partitionQuery.SetOrderBy(new SqlCollection<SqlOrderSpec>());
-					SqlTable partitionTable = new SqlTable((SqlQueryStatement)(partitionQuery), tableName, tableName);
+					SqlTable partitionTable = new SqlTable(partitionQuery, tableName, tableName);
 					// Columns are matched by reference, not by name. This keeps two windowed
 					// columns with equal text in their own slots. The replacement goes back at the
 					// same index, so the select-list order is unchanged.
@@ -651,7 +630,7 @@ namespace GoogleCalendarProvider {
 						SqlColumn outerColumn = (SqlColumn)expression.Clone();
 						SqlColumn innerColumn = (SqlColumn)expression.Clone();
 						partitionColumns.Add(innerColumn);
-						criteria.Add(new SqlCriteria((SqlExpression)(outerColumn), ComparisonType.EQUAL, (SqlExpression)(new SqlGeneralColumn(partitionTable, outerColumn.GetAlias()))));
+						criteria.Add(new SqlCriteria(outerColumn, ComparisonType.EQUAL, new SqlGeneralColumn(partitionTable, outerColumn.GetAlias())));
 					}
 					// Several equalities are folded left into one criteria tree, first with
 					// second, then that result with the third, and so on.
@@ -659,7 +638,7 @@ namespace GoogleCalendarProvider {
 					if (criteria.K() > 0) {
 						condition = criteria.yO(0);
 						for (int i = 1; i < criteria.K(); i++) {
-							condition = new SqlCriteria((SqlExpression)(condition), ComparisonType.EQUAL, (SqlExpression)(criteria.yO(i)));
+							condition = new SqlCriteria(condition, ComparisonType.EQUAL, criteria.yO(i));
 						}
 					}
 					partitionTables.Add(partitionTable);
@@ -667,7 +646,7 @@ namespace GoogleCalendarProvider {
 				}
 			} finally {
 				if (items != null) {
-					((System.IDisposable)(items)).Dispose();
+					items.Dispose();
 				}
 			}
 			// Partition tables are chained from last to first, so each SqlJoin wraps the join

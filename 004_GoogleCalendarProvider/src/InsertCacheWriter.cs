@@ -40,8 +40,7 @@ namespace GoogleCalendarProvider {
             if (result == null)
                 result = new WriteResult();
 
-            WriteResult writeResult = result;
-            return writeResult;
+            return result;
         }
 
         protected internal override string BuildStatement(SqlTable table, ColumnInfo[] columns) {
@@ -50,11 +49,10 @@ namespace GoogleCalendarProvider {
             for (int i = 0; i < columns.Length; i++)
                 insertColumns.Add(new SqlGeneralColumn(columns[i].GetColumnAlias(), new SqlValueExpression(string.Concat("@p", (i + 1)))));
 
-            SqlInsertStatement insert = new SqlInsertStatement((Dialect)null);
+            SqlInsertStatement insert = new SqlInsertStatement(null);
             insert.SetTable(table);
             insert.SetColumns(insertColumns);
-            string statement = Session.hy(insert);
-            return statement;
+            return Session.hy(insert);
         }
     }
 }

@@ -4,8 +4,7 @@ namespace GoogleCalendarProvider {
 		private RecordList<HttpHeaderSet> results = new RecordList<HttpHeaderSet>();
 		public string GetRootElement()
         {
-			string result = "";
-			return result;
+			return "";
 		}
 		public void Execute(HttpClientHelper context)
         {
@@ -19,7 +18,7 @@ namespace GoogleCalendarProvider {
 			if (!flag) {
 				this.dqz.st("repeatElementXPath", "/json");
 			}
-			this.b.lA(new PagedRequestExecutor(), this.dqz, (IResultHandler)this);
+			this.b.lA(new PagedRequestExecutor(), this.dqz, this);
 			bool flag2 = this.results.c() > 0;
 			if (flag2) {
 				this.b.dW().bO(null);

@@ -91,7 +91,7 @@ namespace GoogleCalendarProvider
 
         public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query)
         {
-            return new Pv(query);
+            return new MetadataEvaluationResult(query);
         }
 
         public EvdeFen.Sql.IDataConnection GetConnection()
@@ -205,7 +205,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
             if (parser.GetSelect() == null)
             {
-                throw Dv.w(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
@@ -223,9 +223,9 @@ namespace GoogleCalendarProvider
                     tableColumns.x(select.GetTableName().ToLower(), new ColumnInfoCollection(columns));
                 }
 
-                AP resolver = new AP(connection);
+                MetadataColumnResolver resolver = new MetadataColumnResolver(connection);
                 resolver.U(parser, tableColumns);
-                Pb visitor = new Pb(connection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableColumns);
+                ColumnReferenceVisitor visitor = new ColumnReferenceVisitor(connection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableColumns);
                 select.Accept(visitor);
             }
 
@@ -564,10 +564,10 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListTables(string catalogName, string schemaName, string tableName, string[] tableTypes, SimpleList<ExtraColumnMapping> mappings)
         {
-            YD options = new YD();
-            options.M = connection.Rj(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
-            options.d = false;
-            options.N = ProviderConfig.OptionsBuilder.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
+            TableListOptions options = new TableListOptions();
+            options.ExpandCatalogSchemas = connection.Rj(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
+            options.IncludeHidden = false;
+            options.Sort = ProviderConfig.OptionsBuilder.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
             TableCollection tables;
             try
             {
@@ -700,12 +700,12 @@ namespace GoogleCalendarProvider
                     // When there is no in-memory result list, the rows are read back from the
                     // LastResultInfo result set. If opening it fails, the rows already built are
                     // returned, which here is always an empty list.
-                    ef executor = connection.S();
+                    MetadataQueryRunner executor = connection.S();
                     EvdeFen.Sql.IResultSet resultSet;
                     ColumnInfoCollection metadata;
                     try
                     {
-                        resultSet = executor.J("LastResultInfo");
+                        resultSet = executor.ReadTable("LastResultInfo");
                         metadata = new ColumnInfoCollection(resultSet.GetMetadata());
                     }
                     catch (Exception)
@@ -772,7 +772,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListIndexes(string catalogName, string schemaName, string tableName)
         {
-            mD indexes = null;
+            IndexInfoCollection indexes = null;
             indexes = connection.r(catalogName, schemaName, tableName);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
@@ -930,7 +930,7 @@ namespace GoogleCalendarProvider
                     }
                 }
 
-                HttpHeaderSet row = new ExecutionGate(new HttpResponseWriter("", new vHb(false, tablesViewsOrdinals, values, null)), true);
+                HttpHeaderSet row = new ExecutionGate(new HttpResponseWriter("", new MetadataRowSource(false, tablesViewsOrdinals, values, null)), true);
                 rows.Add(row);
             }
 
@@ -959,13 +959,13 @@ namespace GoogleCalendarProvider
             }
             else
             {
-                Ye options = new Ye();
-                options.L = true;
-                options.D = false;
-                options.A = true;
+                ColumnListOptions options = new ColumnListOptions();
+                options.PseudoColumns = true;
+                options.IncludeHidden = false;
+                options.ResolveTypes = true;
                 if (connection.Rk("ShowAPICallColumn", false))
                 {
-                    options.E = true;
+                    options.ApiCallColumn = true;
                 }
 
                 try
@@ -1049,7 +1049,7 @@ namespace GoogleCalendarProvider
                 // type code.
                 if (ConnectionStringUtil.md(dataTypeName))
                 {
-                    dataTypeName = cv.L(dataType);
+                    dataTypeName = DataTypeNames.GetName(dataType);
                 }
 
                 row.st("DataTypeName", dataTypeName);
@@ -1199,7 +1199,7 @@ namespace GoogleCalendarProvider
         /// </summary>
         private SimpleList<HttpHeaderSet> ListProcedures(string catalogName, string schemaName, string procedureName, string procedureType)
         {
-            LD procedures = connection.L(catalogName, schemaName, procedureName, false);
+            ProcedureInfoCollection procedures = connection.L(catalogName, schemaName, procedureName, false);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
                 procedures.p(5, schemaPattern, "SchemaName");
@@ -1233,7 +1233,7 @@ namespace GoogleCalendarProvider
 
         private SimpleList<HttpHeaderSet> ListProcedureParameters(string catalogName, string schemaName, string procedureName, string parameterName)
         {
-            Le procedureParameters = connection.w(catalogName, schemaName, procedureName);
+            ParameterInfoCollection procedureParameters = connection.w(catalogName, schemaName, procedureName);
             if (ConnectionStringUtil.MI(schemaPattern, null) && schemaPattern != null)
             {
                 procedureParameters.p(5, schemaPattern, "SchemaName");
@@ -1288,8 +1288,8 @@ namespace GoogleCalendarProvider
         private SimpleList<HttpHeaderSet> ListQueryStats(string connectionId, string queryId)
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
-            jK[] stats = ProgressTracker.g(connectionId, queryId);
-            foreach (jK stat in stats)
+            QueryStatEntry[] stats = ProgressTracker.g(connectionId, queryId);
+            foreach (QueryStatEntry stat in stats)
             {
                 rows.Add(ToQueryStatRow(stat));
             }
@@ -1310,7 +1310,7 @@ namespace GoogleCalendarProvider
                 replicate = EvdeFen.Sql.SqlParser.Parse(replicateQuery).GetReplicate();
             }
 
-            jg status = jg.x(connection, connection.FW());
+            SyncStatusReader status = SyncStatusReader.x(connection, connection.FW());
             status.x(replicate);
             while (status.D())
             {
@@ -1347,15 +1347,15 @@ namespace GoogleCalendarProvider
             return rows;
         }
 
-        private static HttpHeaderSet ToQueryStatRow(jK stat)
+        private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
             HttpHeaderSet row = RowFactory.Y();
-            row.st("Id", stat.o);
-            row.st("ConnectionId", stat.E);
-            row.st("Sql", stat.Q);
-            row.st("IsRunning", stat.B ? "true" : "false");
-            row.st("StartTime", stat.D == null ? null : stat.D.sd("yyyy-MM-dd HH:mm:ss"));
-            row.st("AffectedRows", stat.C + "");
+            row.st("Id", stat.Id);
+            row.st("ConnectionId", stat.ConnectionId);
+            row.st("Sql", stat.Sql);
+            row.st("IsRunning", stat.IsRunning ? "true" : "false");
+            row.st("StartTime", stat.StartTime == null ? null : stat.StartTime.sd("yyyy-MM-dd HH:mm:ss"));
+            row.st("AffectedRows", stat.AffectedRows + "");
             return row;
         }
 
@@ -2072,7 +2072,7 @@ namespace GoogleCalendarProvider
         }
 
         /// <summary>
-        /// Supports only LIKE and =, both through StringHelper2.f and Qc.Q. Any other operator, or
+        /// Supports only LIKE and =, both through StringHelper2.f and LikeMatcher.IsMatch. Any other operator, or
         /// a null cell, drops the row.
         /// </summary>
         private static SimpleList<HttpHeaderSet> FilterRows(string columnName, string comparison, string value, SimpleList<HttpHeaderSet> rows)
@@ -2092,7 +2092,7 @@ namespace GoogleCalendarProvider
                     bool matched = false;
                     if (StringHelper2.f(comparison, "LIKE"))
                     {
-                        matched = Qc.Q(cell, ConnectionStringUtil.mE(value));
+                        matched = LikeMatcher.IsMatch(cell, ConnectionStringUtil.mE(value));
                     }
                     else if (comparison.Equals("="))
                     {
@@ -2328,7 +2328,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.IDataAccess access = nativeConnection.AP();
             while (access != null)
             {
-                if (access is vem)
+                if (access is IEnhancedSqlAccess)
                 {
                     supported = true;
                 }
@@ -2545,7 +2545,7 @@ namespace GoogleCalendarProvider
                     EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw Dv.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
                     }
 
                     values[i] = parameter.GetValueAsString();
@@ -2598,7 +2598,7 @@ namespace GoogleCalendarProvider
             {
                 if (enumerator != null)
                 {
-                    ((IDisposable) enumerator).Dispose();
+                    enumerator.Dispose();
                 }
             }
 
@@ -2626,7 +2626,7 @@ namespace GoogleCalendarProvider
                 EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName());
                 if (parameter == null)
                 {
-                    throw Dv.w(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
                 }
 
                 return parameter.GetValueAsString();

@@ -28,8 +28,7 @@ namespace GoogleCalendarProvider {
 		}
 		public string GetRootElement()
         {
-			string result = "";
-			return result;
+			return "";
 		}
 		public void Execute(HttpClientHelper context)
         {
@@ -38,12 +37,12 @@ namespace GoogleCalendarProvider {
 			Document executor = null;
 			bool flag = !text.Equals("googleauthGetOAuthAccessToken");
 			if (!flag) {
-				executor = new buo();
+				executor = new GetOAuthAccessTokenOperation();
 			}
 			else {
 				bool flag2 = !text.Equals("googleauthGetOAuthAuthorizationURL");
 				if (!flag2) {
-					executor = new buv();
+					executor = new GetOAuthAuthorizationUrlOperation();
 				}
 				else {
 					throw ProviderErrors.CreateException("OAuthException", "Unknown operation: {0}", new object[]{
@@ -53,7 +52,7 @@ namespace GoogleCalendarProvider {
 			}
 			this.ApplyAuthSettings(this.dqz);
 			try {
-				context.lA(executor, this.dqz, (IResultHandler)this);
+				context.lA(executor, this.dqz, this);
 			}
 			catch (KeywordException ex)
             {

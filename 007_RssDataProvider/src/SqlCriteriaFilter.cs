@@ -36,47 +36,47 @@ namespace RssDataProvider {
                 return;
             }
             EvdeFen.Sql.ComparisonType type = this.comparisonType;
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.EQUAL) || ((object)type).Equals((object)EvdeFen.Sql.ComparisonType.CONTAINS)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.EQUAL) || type.Equals(EvdeFen.Sql.ComparisonType.CONTAINS)) {
                 this.strategy = new SqlCriteriaFilter.EqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.BIGGER)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.BIGGER)) {
                 this.strategy = new SqlCriteriaFilter.GreaterThanStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.GreaterOrEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.SMALLER)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.SMALLER)) {
                 this.strategy = new SqlCriteriaFilter.LessThanStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.LessOrEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.NOT_EQUAL)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.NOT_EQUAL)) {
                 this.strategy = new SqlCriteriaFilter.NotEqualStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IS)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IS)) {
                 this.strategy = new SqlCriteriaFilter.IsNullStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IS_NOT)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IS_NOT)) {
                 this.strategy = new SqlCriteriaFilter.IsNotNullStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.LIKE)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.LIKE)) {
                 this.strategy = new SqlCriteriaFilter.LikeStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.IN)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.IN)) {
                 this.strategy = new SqlCriteriaFilter.InListStrategy();
                 return;
             }
-            if (((object)type).Equals((object)EvdeFen.Sql.ComparisonType.NOT_IN)) {
+            if (type.Equals(EvdeFen.Sql.ComparisonType.NOT_IN)) {
                 this.strategy = new SqlCriteriaFilter.NotInListStrategy();
                 return;
             }
@@ -86,18 +86,15 @@ namespace RssDataProvider {
         }
 
         public EvdeFen.Sql.ComparisonType GetOperator() {
-            EvdeFen.Sql.ComparisonType result = this.comparisonType;
-            return result;
+            return this.comparisonType;
         }
 
         public bool HasSubquery() {
-            bool result = this.D() is EvdeFen.Sql.SqlConditionInSelect;
-            return result;
+            return this.D() is EvdeFen.Sql.SqlConditionInSelect;
         }
 
         public bool IsInOperator() {
-            bool result = this.comparisonType == EvdeFen.Sql.ComparisonType.IN;
-            return result;
+            return this.comparisonType == EvdeFen.Sql.ComparisonType.IN;
         }
 
         public override void Apply(IQueryContext context) {
@@ -109,28 +106,24 @@ namespace RssDataProvider {
             // or null check is involved on this node or its base.
             bool alwaysTrue = (base.c().IsVisible() || base.x().IsVisible()) && (!this.HasTableAlias() && !this.RequiresNullCheck());
             if (alwaysTrue) {
-                this.OO((IValue)MatchResult.g);
+                this.OO(MatchResult.g);
             }
         }
 
         public override bool IsTerminal() {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public override bool RequiresNullCheck() {
-            bool result = base.RequiresNullCheck() || this.nullCheckRequired;
-            return result;
+            return base.RequiresNullCheck() || this.nullCheckRequired;
         }
 
         public override bool HasTableAlias() {
-            bool result = this.tableAlias != null || base.HasTableAlias();
-            return result;
+            return this.tableAlias != null || base.HasTableAlias();
         }
 
         public override string GetTableAlias() {
-            string result = this.tableAlias;
-            return result;
+            return this.tableAlias;
         }
 
         internal FilterResult Translate(IBuildContext context, bool isFinal, EvdeFen.Sql.SqlTable table) {
@@ -146,7 +139,7 @@ namespace RssDataProvider {
                         // marked MatchResult.g. No text is returned here; control falls through to
                         // the generic criteria text at the end.
                         if (isFinal && context.u()) {
-                            this.OO((IValue)MatchResult.g);
+                            this.OO(MatchResult.g);
                         } else if (!this.JZ(context.G(EvdeFen.Sql.OperationRank.Where))) {
                             // From here on the text stands as the final filter, so the flag is
                             // cleared to null.
@@ -253,13 +246,11 @@ namespace RssDataProvider {
         }
 
         protected override IValue CompareValues(IValue left, IValue right) {
-            IValue result = this.strategy.Compare(left, right);
-            return result;
+            return this.strategy.Compare(left, right);
         }
 
         protected override IValue EvaluateComparison(IValue left, IValue right) {
-            IValue result = this.CompareValues(left, right);
-            return result;
+            return this.CompareValues(left, right);
         }
 
         private static char EscapeChar = '\\';
@@ -278,8 +269,7 @@ namespace RssDataProvider {
             protected abstract MatchResult ComputeResult(IValue left, IValue right);
 
             protected virtual bool IsNullOperand(IValue left, IValue right) {
-                bool result = left.OW() || right.OW();
-                return result;
+                return left.OW() || right.OW();
             }
 
             public ComparisonResult Compare(IValue left, IValue right) {
@@ -305,43 +295,37 @@ namespace RssDataProvider {
 
         private sealed class GreaterThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) > 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) > 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class GreaterOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) >= 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) >= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class EqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) == 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) == 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class NotEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) == 0 ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.JS(right) == 0 ? MatchResult.I : MatchResult.g;
             }
         }
 
         private sealed class LessThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) < 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) < 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class LessOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.JS(right) <= 0 ? MatchResult.g : MatchResult.I;
-                return result;
+                return left.JS(right) <= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -351,8 +335,7 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class IsNullStrategy : SqlCriteriaFilter.EqualStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
         }
 
@@ -361,8 +344,7 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class IsNotNullStrategy : SqlCriteriaFilter.NotEqualStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
         }
 
@@ -374,8 +356,7 @@ namespace RssDataProvider {
             private System.Text.RegularExpressions.Regex pattern;
 
             private string EscapeRegex(string text) {
-                string result = SqlCriteriaFilter.SpecialCharacters.Replace(text, "\\$0");
-                return result;
+                return SqlCriteriaFilter.SpecialCharacters.Replace(text, "\\$0");
             }
 
             /// <summary>
@@ -403,9 +384,9 @@ namespace RssDataProvider {
                 likePattern = this.ReplaceWildcard(likePattern, "_", ".");
                 // Brackets and caret are unescaped again, so they reach the regex as a character
                 // class and its negation.
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"["), "[");
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"]"), "]");
-                likePattern = likePattern.Replace(string.Concat((object)SqlCriteriaFilter.EscapeChar, (object)"^"), "^");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "["), "[");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "]"), "]");
+                likePattern = likePattern.Replace(string.Concat(SqlCriteriaFilter.EscapeChar, "^"), "^");
                 // Anchored at both ends because LIKE must match the whole value. For example, "a%"
                 // becomes "^a.*$".
                 string result = "^" + likePattern + "$";
@@ -427,13 +408,11 @@ namespace RssDataProvider {
             /// in ConfigureParameters.
             /// </summary>
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = left.OW();
-                return result;
+                return left.OW();
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = this.pattern.IsMatch(left.Oy().ToString()) ? MatchResult.g : MatchResult.I;
-                return result;
+                return this.pattern.IsMatch(left.Oy().ToString()) ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -443,8 +422,7 @@ namespace RssDataProvider {
         /// </summary>
         private class InListStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = false;
-                return result;
+                return false;
             }
 
             protected virtual bool ContainsValue(IValue value, IValue list) {
@@ -473,8 +451,7 @@ namespace RssDataProvider {
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = left.OW() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.OW() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 
@@ -484,28 +461,24 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class InSubqueryStrategy : SqlCriteriaFilter.InListStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                bool result = right.OW();
-                return result;
+                return right.OW();
             }
 
             protected override bool ContainsValue(IValue value, IValue list) {
-                bool result = ((IValueSet)list).u(value);
-                return result;
+                return ((IValueSet)list).u(value);
             }
         }
 
         private sealed class NotInListStrategy : SqlCriteriaFilter.InListStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
                 // Same left test as InListStrategy, with the membership result inverted.
-                MatchResult result = left.OW() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
-                return result;
+                return left.OW() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 
         private sealed class PassThroughStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                MatchResult result = MatchResult.x;
-                return result;
+                return MatchResult.x;
             }
         }
     }

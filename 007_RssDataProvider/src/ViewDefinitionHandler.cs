@@ -25,8 +25,7 @@ internal sealed class ViewDefinitionHandler : TableMetadataHandler
   /// </summary>
   public override string[] GetNames(string type) {
     initialize();
-    string[] ret = _names;
-    return ret;
+    return _names;
   }
 
   public override ColumnInfo[] GetColumnInfo(string view) {
@@ -174,12 +173,12 @@ internal sealed class ViewDefinitionHandler : TableMetadataHandler
 
     public string[] GetViewNames() {
       if (_names==null) {return new string[0];}
-      return (string[])_names.ToArray(typeof(string));
+      return _names.ToArray(typeof(string));
     }
 
     public string[] GetViewDefinitions() {
       if (_queries==null) {return new string[0];}
-      return (string[])_queries.ToArray(typeof(string));
+      return _queries.ToArray(typeof(string));
     }
 
     public void AppendText(string s) {

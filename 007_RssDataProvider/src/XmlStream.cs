@@ -14,8 +14,8 @@ namespace RssDataProvider
 
 		 protected internal bool includeNulls;
 
-		 protected internal pGp xpath;
-		 protected internal pGp repeatLookAheads;
+		 protected internal ObjectList xpath;
+		 protected internal ObjectList repeatLookAheads;
 		 protected internal bool isUpdate;
 		 private bool preserveWhitespace;
 		 private bool m_SupportWithPaths;
@@ -62,7 +62,7 @@ namespace RssDataProvider
 
 		 protected internal XmlReaderWrapper reader;
 
-		 protected internal cJ background;
+		 protected internal BackgroundRowPusher background;
 
 		 protected internal string m_Node;
 
@@ -621,7 +621,7 @@ namespace RssDataProvider
 				}
 				else
 				{
-					background.X(sink);
+					background.Push(sink);
 				}
 			}
 		}
@@ -700,8 +700,7 @@ namespace RssDataProvider
 				}
 			 }
 
-			 bool msg = xpqSlashCnt == erSlashCnt;
-			 return msg;
+			 return xpqSlashCnt == erSlashCnt;
 		 }
 
 		public static int DEFAULT_XML_FLATTENED_FIELD_LIMIT = RowTable.f;

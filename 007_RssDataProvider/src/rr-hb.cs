@@ -173,8 +173,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new ContentInfo();
-            return result;
+            return new ContentInfo();
         }
     }
 
@@ -202,8 +201,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new SafeContents();
-            return result;
+            return new SafeContents();
         }
     }
 
@@ -294,9 +292,9 @@ namespace RssDataProvider
 
     internal class AttributePairBase : Asn1Sequence
     {
-        internal Nto first = new Nto();
+        internal AttributeTypeOid first = new AttributeTypeOid();
 
-        internal Ntw second = new Ntw();
+        internal AttributeValues second = new AttributeValues();
 
         public AttributePairBase()
         {
@@ -365,8 +363,7 @@ namespace RssDataProvider
 
         protected internal override Asn1Sequence CreateItem()
         {
-            Asn1Sequence result = new AttributePair();
-            return result;
+            return new AttributePair();
         }
     }
 

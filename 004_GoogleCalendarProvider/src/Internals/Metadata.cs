@@ -4,9 +4,9 @@ using EvdeFen.Sql;
 
 namespace GoogleCalendarProvider {
 	/// <summary>The metadata tables can answer a whole query themselves: the result is complete.</summary>
-	internal sealed class Pv : IQueryEvaluationResult {
+	internal sealed class MetadataEvaluationResult : IQueryEvaluationResult {
 		private readonly SQLQuery query;
-		public Pv(SQLQuery query) { this.query = query; }
+		public MetadataEvaluationResult(SQLQuery query) { this.query = query; }
 		public ResultInfo GetResultInfo() { return ResultInfo.Complete; }
 		public SQLQuery GetExecutableQuery() { return query; }
 		public ODataProvider.ValueList<object> GetUnsupportedElements() { return new ODataProvider.ValueList<object>(); }
@@ -14,9 +14,9 @@ namespace GoogleCalendarProvider {
 		public ODataProvider.StringDictionary<object, object> GetExecutionTips() { return new ODataProvider.StringDictionary<object, object>(); }
 	}
 
-	/// <summary>Makes the metadata's errors: w gives the provider error of a code.</summary>
-	internal static class Dv {
-		public static Exception w(int code, string message) { return ExceptionMapper.Create(code, message); }
+	/// <summary>Makes the metadata's errors: Create gives the provider error of a code.</summary>
+	internal static class MetadataErrors {
+		public static Exception Create(int code, string message) { return ExceptionMapper.Create(code, message); }
 	}
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
@@ -25,29 +25,29 @@ namespace GoogleCalendarProvider {
 		public static HttpHeaderSet CreateRow() { return Y(); }
 	}
 
-	/// <summary>The type name of an engine data type (L).</summary>
-	internal static class cv {
-		public static string L(int dataType) { return ColumnFilter.a(dataType); }
+	/// <summary>The type name of an engine data type.</summary>
+	internal static class DataTypeNames {
+		public static string GetName(int dataType) { return ColumnFilter.a(dataType); }
 	}
 
-	/// <summary>Matches a value against a LIKE pattern (Q).</summary>
-	internal static class Qc {
-		public static bool Q(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
+	/// <summary>Matches a value against a LIKE pattern.</summary>
+	internal static class LikeMatcher {
+		public static bool IsMatch(string value, string pattern) { return ConnectionStringUtil.MW(pattern, value); }
 	}
 
-	/// <summary>How tables are listed: expand catalogs and schemas (M), include hidden ones (d), sort (N).</summary>
-	internal sealed class YD {
-		public bool M;
-		public bool d;
-		public bool N;
+	/// <summary>How tables are listed: expand catalogs and schemas, include hidden ones, sort.</summary>
+	internal sealed class TableListOptions {
+		public bool ExpandCatalogSchemas;
+		public bool IncludeHidden;
+		public bool Sort;
 	}
 
-	/// <summary>How columns are listed: with pseudo columns (L), hidden ones (D), resolved types (A), the API call column (E).</summary>
-	internal sealed class Ye {
-		public bool L;
-		public bool D;
-		public bool A;
-		public bool E;
+	/// <summary>How columns are listed: with pseudo columns, hidden ones, resolved types, the API call column.</summary>
+	internal sealed class ColumnListOptions {
+		public bool PseudoColumns;
+		public bool IncludeHidden;
+		public bool ResolveTypes;
+		public bool ApiCallColumn;
 	}
 
 	/// <summary>A list of metadata items whose string fields can be filtered by name (p).</summary>
@@ -57,8 +57,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>The indexes of tables (c gives one).</summary>
-	internal sealed class mD : MetadataCollection<IndexInfo> {
-		public mD(IndexInfo[] items) : base(items) { }
+	internal sealed class IndexInfoCollection : MetadataCollection<IndexInfo> {
+		public IndexInfoCollection(IndexInfo[] items) : base(items) { }
 		public IndexInfo c(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(IndexInfo t) { return t.GetIndexName(); }
 		protected internal override string GetFieldValue(IndexInfo t, string field) {
@@ -67,8 +67,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Procedures (B gives one).</summary>
-	internal sealed class LD : MetadataCollection<SpInfo> {
-		public LD(SpInfo[] items) : base(items) { }
+	internal sealed class ProcedureInfoCollection : MetadataCollection<SpInfo> {
+		public ProcedureInfoCollection(SpInfo[] items) : base(items) { }
 		public SpInfo B(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpInfo t) { return t.GetProcedureName(); }
 		protected internal override string GetFieldValue(SpInfo t, string field) {
@@ -77,8 +77,8 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Procedure parameters (a gives one).</summary>
-	internal sealed class Le : MetadataCollection<SpParameterInfo> {
-		public Le(SpParameterInfo[] items) : base(items) { }
+	internal sealed class ParameterInfoCollection : MetadataCollection<SpParameterInfo> {
+		public ParameterInfoCollection(SpParameterInfo[] items) : base(items) { }
 		public SpParameterInfo a(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpParameterInfo t) { return t.GetParameterName(); }
 		protected internal override string GetFieldValue(SpParameterInfo t, string field) {
@@ -87,15 +87,15 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>A metadata row made from a column map and values.</summary>
-	internal sealed class vHb {
+	internal sealed class MetadataRowSource {
 		public readonly ObjectDictionary Map;
 		public readonly CallbackList Values;
-		public vHb(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
+		public MetadataRowSource(bool ignoreCase, ObjectDictionary map, CallbackList values, object extra) { Map = map; Values = values; }
 	}
 
 	internal sealed partial class HttpResponseWriter {
-		public readonly vHb Source;
-		public HttpResponseWriter(string prefix, vHb source) { Source = source; }
+		public readonly MetadataRowSource Source;
+		public HttpResponseWriter(string prefix, MetadataRowSource source) { Source = source; }
 	}
 
 	/// <summary>A row whose names are a shared column map and whose values are a list.</summary>
@@ -107,16 +107,16 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>The enhanced-SQL layer of a data-access chain.</summary>
-	internal interface vem { }
+	internal interface IEnhancedSqlAccess { }
 
 	/// <summary>
 	/// Resolves the column references of a metadata query: U takes the columns of the query's
 	/// table (by lower-case table name), Find gives a column of it.
 	/// </summary>
-	internal sealed class AP {
+	internal sealed class MetadataColumnResolver {
 		private readonly NativeConnection2 connection;
 		private KeyedRows<string, ColumnInfoCollection> tables = new KeyedRows<string, ColumnInfoCollection>();
-		public AP(NativeConnection2 connection) { this.connection = connection; }
+		public MetadataColumnResolver(NativeConnection2 connection) { this.connection = connection; }
 		public void U(SqlParser parser, KeyedRows<string, ColumnInfoCollection> tableColumns) { tables = tableColumns; }
 		public ColumnInfo Find(string table, string column) {
 			ColumnInfoCollection columns = table == null ? null : tables.getValue(table.ToLower());
@@ -129,10 +129,10 @@ namespace GoogleCalendarProvider {
 	/// Walks a metadata query and checks that each column it names is a column of the table;
 	/// an unknown column fails the query.
 	/// </summary>
-	internal sealed class Pb : ISqlQueryVisitor {
-		private readonly AP resolver;
+	internal sealed class ColumnReferenceVisitor : ISqlQueryVisitor {
+		private readonly MetadataColumnResolver resolver;
 		private readonly string table;
-		public Pb(NativeConnection2 connection, AP resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
+		public ColumnReferenceVisitor(NativeConnection2 connection, MetadataColumnResolver resolver, string catalog, string schema, string table, KeyedRows<string, ColumnInfoCollection> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
@@ -144,11 +144,11 @@ namespace GoogleCalendarProvider {
 		}
 	}
 
-	/// <summary>Runs a query for the metadata: J gives the result of reading a whole table.</summary>
-	internal sealed class ef {
+	/// <summary>Runs a query for the metadata: ReadTable gives the result of reading a whole table.</summary>
+	internal sealed class MetadataQueryRunner {
 		private readonly NativeConnection2 connection;
-		public ef(NativeConnection2 connection) { this.connection = connection; }
-		public IResultSet J(string table) {
+		public MetadataQueryRunner(NativeConnection2 connection) { this.connection = connection; }
+		public IResultSet ReadTable(string table) {
 			return connection.GetDataAccess().ExecuteQuery(new SQLQuery(SqlParser.Parse("SELECT * FROM [" + table + "]"), (int)System.Data.CommandType.Text), new QueryParameterCollection(), 0);
 		}
 	}
@@ -188,9 +188,9 @@ namespace GoogleCalendarProvider {
 	/// The provider runs no replication (its cache executor is not in the build), so there are no
 	/// jobs to report.
 	/// </summary>
-	internal sealed class jg {
-		private jg() { }
-		public static jg x(NativeConnection2 connection, object cache) { return new jg(); }
+	internal sealed class SyncStatusReader {
+		private SyncStatusReader() { }
+		public static SyncStatusReader x(NativeConnection2 connection, object cache) { return new SyncStatusReader(); }
 		public void x(SqlReplicateStatement replicate) { }
 		public bool D() { return false; }
 		public string T() { return null; }

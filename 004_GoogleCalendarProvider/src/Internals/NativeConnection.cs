@@ -132,26 +132,26 @@ namespace GoogleCalendarProvider {
 		public SchemaInfo[] N(string catalog) { return GetDataAccess().GetSchemas(catalog); }
 		public ColumnInfoCollection p(string catalog, string schema, string table) { return new ColumnInfoCollection(GetColumns(catalog, schema, table)); }
 		public TableCollection B(string catalog, string schema, string view) { return new TableCollection(GetViews(catalog, schema, view)); }
-		public mD r(string catalog, string schema, string table) { return new mD(GetDataAccess().GetIndexes(catalog, schema, table)); }
-		public LD L(string catalog, string schema, string procedure, bool withHidden) { return new LD(GetProcedures(catalog, schema, procedure)); }
-		public Le w(string catalog, string schema, string procedure) { return new Le(GetProcedureParameters(catalog, schema, procedure)); }
+		public IndexInfoCollection r(string catalog, string schema, string table) { return new IndexInfoCollection(GetDataAccess().GetIndexes(catalog, schema, table)); }
+		public ProcedureInfoCollection L(string catalog, string schema, string procedure, bool withHidden) { return new ProcedureInfoCollection(GetProcedures(catalog, schema, procedure)); }
+		public ParameterInfoCollection w(string catalog, string schema, string procedure) { return new ParameterInfoCollection(GetProcedureParameters(catalog, schema, procedure)); }
 
 		/// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
-		public TableCollection T(string catalog, string schema, string table, string[] types, YD options) {
+		public TableCollection T(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableCollection tables = new TableCollection();
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
 			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
-			if (!options.d) tables.RemoveMatching(1001, "");
-			if (options.N) tables.Sort();
+			if (!options.IncludeHidden) tables.RemoveMatching(1001, "");
+			if (options.Sort) tables.Sort();
 			return tables;
 		}
 
-		public TableCollection i(string catalog, string schema, string table, string[] types, YD options) { return T(catalog, schema, table, types, options); }
+		public TableCollection i(string catalog, string schema, string table, string[] types, TableListOptions options) { return T(catalog, schema, table, types, options); }
 
-		/// <summary>A table's columns, without hidden ones unless asked (options.D).</summary>
-		public ColumnInfo[] c(string catalog, string schema, string table, Ye options) {
+		/// <summary>A table's columns, without hidden ones unless asked (options.IncludeHidden).</summary>
+		public ColumnInfo[] c(string catalog, string schema, string table, ColumnListOptions options) {
 			ColumnInfoCollection columns = new ColumnInfoCollection(GetColumns(catalog, schema, table));
-			if (!options.D) columns.RemoveMatching(1001, "");
+			if (!options.IncludeHidden) columns.RemoveMatching(1001, "");
 			return columns.ToArray();
 		}
 
@@ -161,7 +161,7 @@ namespace GoogleCalendarProvider {
 			return relational == null ? new ForeignKeyInfo[0] : relational.GetForeignKeys(catalog, schema, table, type) ?? new ForeignKeyInfo[0];
 		}
 
-		public ef S() { return new ef(this); }
+		public MetadataQueryRunner S() { return new MetadataQueryRunner(this); }
 
 		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (null before any).</summary>
 		public CacheTableWriter AA() { return lastResult; }
@@ -290,7 +290,7 @@ namespace GoogleCalendarProvider {
 
 		public IResultSet Execute(QueryParameterCollection parameters) {
 			QueryHelper.BindParameters(query, parameters, null);
-			jK stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
+			QueryStatEntry stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
 			long start = StopwatchClock.B();
 			try {
 				if (query.GetStatementType() == StatementType.CACHE) {

@@ -3,16 +3,16 @@ using System.Collections.Generic;
 
 namespace GoogleCalendarProvider {
 	/// <summary>
-	/// One query a connection ran or runs (sys_querystats): its id (o), connection id (E), SQL
-	/// (Q), whether it still runs (B), its start (D) and the rows it affected (C).
+	/// One query a connection ran or runs (sys_querystats): its id, connection id, SQL, whether it
+	/// still runs, its start and the rows it affected.
 	/// </summary>
-	internal sealed class jK {
-		public string o;
-		public string E;
-		public string Q;
-		public bool B;
-		public TimeStamp D;
-		public long C;
+	internal sealed class QueryStatEntry {
+		public string Id;
+		public string ConnectionId;
+		public string Sql;
+		public bool IsRunning;
+		public TimeStamp StartTime;
+		public long AffectedRows;
 	}
 
 	/// <summary>
@@ -20,26 +20,26 @@ namespace GoogleCalendarProvider {
 	/// count, g lists them for a connection id and a query id (null for any).
 	/// </summary>
 	internal static class ProgressTracker {
-		private static readonly List<jK> queries = new List<jK>();
+		private static readonly List<QueryStatEntry> queries = new List<QueryStatEntry>();
 		private static int lastId;
 
-		public static jK Start(string connectionId, string sql) {
-			jK q = new jK();
+		public static QueryStatEntry Start(string connectionId, string sql) {
+			QueryStatEntry q = new QueryStatEntry();
 			lock (queries) {
-				q.o = (++lastId).ToString();
-				q.E = connectionId;
-				q.Q = sql;
-				q.B = true;
-				q.D = new TimeStamp(DateTime.Now);
+				q.Id = (++lastId).ToString();
+				q.ConnectionId = connectionId;
+				q.Sql = sql;
+				q.IsRunning = true;
+				q.StartTime = new TimeStamp(DateTime.Now);
 				queries.Add(q);
 			}
 			return q;
 		}
 
-		public static void End(jK query, long affectedRows) {
+		public static void End(QueryStatEntry query, long affectedRows) {
 			lock (queries) {
-				query.B = false;
-				query.C = affectedRows;
+				query.IsRunning = false;
+				query.AffectedRows = affectedRows;
 			}
 		}
 
@@ -49,9 +49,9 @@ namespace GoogleCalendarProvider {
 		/// <summary>Counts rows written.</summary>
 		public static void K(string id, long rows) { WriteProgress progress = TransactionHelper.Get(id); if (progress != null) progress.Rows += rows; }
 
-		public static jK[] g(string connectionId, string queryId) {
+		public static QueryStatEntry[] g(string connectionId, string queryId) {
 			lock (queries) {
-				return queries.FindAll(q => (connectionId == null || q.E == connectionId) && (queryId == null || q.o == queryId)).ToArray();
+				return queries.FindAll(q => (connectionId == null || q.ConnectionId == connectionId) && (queryId == null || q.Id == queryId)).ToArray();
 			}
 		}
 	}

@@ -5,7 +5,7 @@ namespace RssDataProvider
     using System.Collections.Generic;
 
     /// <summary>A list of paths (or counters): T the count, i the item at an index.</summary>
-    internal sealed class pGp : ItemList<object>
+    internal sealed class ObjectList : ItemList<object>
     {
         public int T() => Count;
 
@@ -91,11 +91,11 @@ namespace RssDataProvider
     }
 
     /// <summary>Pushes the rows of a handler that reads in the background, one at a time.</summary>
-    internal sealed class cJ
+    internal sealed class BackgroundRowPusher
     {
         private readonly object gate = new object();
 
-        public void X(ConfigSource sink)
+        public void Push(ConfigSource sink)
         {
             lock (gate)
             {
