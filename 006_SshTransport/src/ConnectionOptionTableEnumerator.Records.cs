@@ -64,8 +64,6 @@ namespace SshTransport {
     value = values[(position + 11)];
     return value;
   }
-  string[] values { get { return fallbacks; } }
-  bool includeAll { get { return isDone; } }
   bool FindNext() {
     if (null != values) {
       // Records are twelve strings wide; the scan starts one record past the current one, and a

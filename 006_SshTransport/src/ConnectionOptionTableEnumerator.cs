@@ -61,13 +61,13 @@ namespace SshTransport {
         /// <summary>
         /// Taken from the caller and not derived from the tables.
         /// </summary>
-        private bool isDone;
+        private bool includeAll;
 
         /// <summary>
         /// The selected table. It refers to one of the five arrays above; nothing is copied. It
         /// stays null when the product is null or matches none of the five names.
         /// </summary>
-        private string[] fallbacks;
+        private string[] values;
         #endregion
 
         ///<summary>
@@ -718,7 +718,7 @@ namespace SshTransport {
             this.position = -12;
             // This is set before the table is selected and does not depend on whether a table is
             // found.
-            this.isDone = pblnDone;
+            this.includeAll = pblnDone;
             // A null product skips selection entirely, so no exception is thrown here and the
             // selected table stays null.
             bool flag = pstrProduct != null;
@@ -753,7 +753,7 @@ namespace SshTransport {
                     if (!flag) {
                         // This is the only place the selected table is set. An unmatched product
                         // leaves it null, and code that reads it must allow for that.
-                        this.fallbacks = arrB[intP];
+                        this.values = arrB[intP];
                         // This stops at the first match. Further comparisons could not select a
                         // different table.
                         break;

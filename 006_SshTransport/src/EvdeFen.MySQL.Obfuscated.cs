@@ -18,11 +18,11 @@ namespace SshTransport
     private string currentItem;
     private int position;
     private int eventCount;
-    private readonly string[] fallbacks;
+    private readonly string[] values;
     /// <summary>
     /// Enumeration state lives in these mutable fields, so one instance must not be shared between
     /// concurrent readers.
     /// </summary>
-    private bool isDone;
+    private bool includeAll;
   }
 }
