@@ -48,13 +48,13 @@ namespace SshTransport
 	/// A public key as SshClientSession compares them (Equals on the key's SSH blob); the key
 	/// materials derive from it.
 	/// </summary>
-	internal abstract class nKg
+	internal abstract class PublicKeyMaterial
 	{
 		internal byte[] Blob;
 
 		public override bool Equals(object other)
 		{
-			nKg key = other as nKg;
+			PublicKeyMaterial key = other as PublicKeyMaterial;
 			return key != null && ByteUtil.q(Blob, key.Blob);
 		}
 
@@ -62,7 +62,7 @@ namespace SshTransport
 	}
 
 	/// <summary>RSA public key: xu modulus, xR public exponent.</summary>
-	internal class RsaPublicKeyMaterial : nKg
+	internal class RsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Modulus, Exponent;
 		public BigNumber xu() { return Modulus; }
@@ -99,7 +99,7 @@ namespace SshTransport
 	}
 
 	/// <summary>DSA public key: xB y, xk the domain.</summary>
-	internal class DsaPublicKeyMaterial : nKg
+	internal class DsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Y;
 		internal DsaParameters Domain;
@@ -117,7 +117,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Elliptic-curve public key (NIST curve index and point).</summary>
-	internal class EcPublicKeyMaterial : nKg
+	internal class EcPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal int Curve;
 		internal byte[] X, Y;
@@ -131,7 +131,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Edwards-curve public key (ssh-ed25519).</summary>
-	internal class EdPublicKeyMaterial : nKg
+	internal class EdPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal byte[] Key;
 	}
@@ -310,7 +310,7 @@ namespace SshTransport
 	internal class HostKey
 	{
 		private readonly byte[] blob;
-		private readonly nKg publicKey;
+		private readonly PublicKeyMaterial publicKey;
 		private readonly int keyType;
 		private readonly string subject = "";
 		private readonly string issuer = "";
@@ -405,11 +405,11 @@ namespace SshTransport
 			return null;
 		}
 
-		private static nKg ReadBlob(byte[] data, out int type)
+		private static PublicKeyMaterial ReadBlob(byte[] data, out int type)
 		{
 			SshPacket reader = new SshPacket(data);
 			string algorithm = reader.xy();
-			nKg key;
+			PublicKeyMaterial key;
 			if (algorithm == "ssh-rsa")
 			{
 				RsaPublicKeyMaterial rsa = new RsaPublicKeyMaterial();
@@ -453,7 +453,7 @@ namespace SshTransport
 		}
 
 		public int rY() { return keyType; }
-		public nKg rD() { return publicKey; }
+		public PublicKeyMaterial rD() { return publicKey; }
 		public object rT() { return PrivateMaterial(); }
 		public bool rU() { return privateKey != null; }
 		public bool re() { return encoded == null; }
