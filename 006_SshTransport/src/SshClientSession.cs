@@ -1042,7 +1042,7 @@ namespace SshTransport {
 								promptText=reply.xy();
 								echo=
 									reply.E();
-								if(ndX.K(
+								if(WildcardMatcher.Matches(
 										promptText.ToLower().Trim(),
 										passwordPrompt.ToLower())) {
 									response[0]=password;

@@ -37,7 +37,7 @@ namespace SshTransport
 			string[] parts = ByteUtil.b(patterns, ",", true);
 			for (int index = 0; index < parts.Length; index++)
 			{
-				if (ndX.K(value, parts[index]))
+				if (WildcardMatcher.Matches(value, parts[index]))
 				{
 					return true;
 				}

@@ -160,10 +160,10 @@ namespace SshTransport
 		public static bool L = false;
 	}
 
-	/// <summary>Wildcard match: K(value, pattern) where '*' stands for any text and '?' for one character.</summary>
-	internal static class ndX
+	/// <summary>Wildcard match: Matches(value, pattern) where '*' stands for any text and '?' for one character.</summary>
+	internal static class WildcardMatcher
 	{
-		public static bool K(string value, string pattern) { return SecurityHelpers.np(pattern, value); }
+		public static bool Matches(string value, string pattern) { return SecurityHelpers.np(pattern, value); }
 	}
 
 	/// <summary>
