@@ -1154,7 +1154,7 @@ namespace SshTransport {
 			return SshConstants.k;
 		}
 		private string FormatUnixTime(long seconds) {
-			nty time=new nty("19700101000000+00:00").A((int)seconds);
+			TimeStamp time=new TimeStamp("19700101000000+00:00").A((int)seconds);
 			string text=time.X("yyyy-MM-dd HH:mm:ss");
 			return text;
 		}

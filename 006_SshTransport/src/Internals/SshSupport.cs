@@ -252,18 +252,18 @@ namespace SshTransport
 	/// A point in time with its offset, read from "yyyyMMddHHmmss+hh:mm": A adds seconds, X formats
 	/// it (in UTC).
 	/// </summary>
-	internal sealed class nty
+	internal sealed class TimeStamp
 	{
 		private readonly DateTimeOffset time;
 
-		public nty(string text)
+		public TimeStamp(string text)
 		{
 			time = DateTimeOffset.ParseExact(text, "yyyyMMddHHmmsszzz", System.Globalization.CultureInfo.InvariantCulture);
 		}
 
-		private nty(DateTimeOffset time) { this.time = time; }
+		private TimeStamp(DateTimeOffset time) { this.time = time; }
 
-		public nty A(int seconds) { return new nty(time.AddSeconds(seconds)); }
+		public TimeStamp A(int seconds) { return new TimeStamp(time.AddSeconds(seconds)); }
 		public string X(string format) { return time.UtcDateTime.ToString(format, System.Globalization.CultureInfo.InvariantCulture); }
 	}
 
