@@ -464,7 +464,7 @@ namespace SshTransport {
 			SetConnected(false);
 		}
 		public string ExecuteAndGetOutput(string remoteHost,int remotePort,string originAddress,int originPort) {
-			SshChannel2 channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
+			SshSessionChannel channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
 			string channelId=string.Concat((object)channel.GetLocalId());
 			return channelId;
 		}
@@ -1093,7 +1093,7 @@ namespace SshTransport {
 				"\""+serviceName+"\".");
 			ServiceAccepted=true;
 		}
-		protected internal void SendWindowChange(SshChannel2 channel,int width,int height,bool inPixels) {
+		protected internal void SendWindowChange(SshSessionChannel channel,int width,int height,bool inPixels) {
 			int channelId=channel.GetLocalId();
 			Log(
 				"Attempting to update terminal size "+
@@ -1324,39 +1324,39 @@ namespace SshTransport {
 				eventSink.uB(code,message);
 			}
 		}
-		protected internal override void OnChannelOpened(SshChannel2 channel) {
+		protected internal override void OnChannelOpened(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.ag(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelClosed(SshChannel2 channel) {
+		protected internal override void OnChannelClosed(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.aW(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelEof(SshChannel2 channel) {
+		protected internal override void OnChannelEof(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.ax(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelData(SshChannel2 channel,SshPacket packet) {
+		protected internal override void OnChannelData(SshSessionChannel channel,SshPacket packet) {
 			if(eventSink!=(null)) {
 				eventSink.ua(channel.GetChannelArgs(),packet.xr());
 			}
 		}
 		protected internal override void HandleChannelRequest(
-			SshChannel2 channel,string requestType,SshPacket packet,bool[] handled) {
+			SshSessionChannel channel,string requestType,SshPacket packet,bool[] handled) {
 			if(eventSink!=(null)) {
 				eventSink.Ys(channel.GetChannelArgs(),requestType,packet.O(),handled);
 			}
 		}
 		protected internal override void HandleUnknownRequest(
-			SshChannel2 channel,string requestType,SshPacket packet) {
+			SshSessionChannel channel,string requestType,SshPacket packet) {
 			if(eventSink!=(null)) {
 				eventSink.vM(channel.GetChannelArgs(),requestType,packet.O());
 			}
 		}
-		protected internal override void OnChannelWritable(SshChannel2 channel) {
+		protected internal override void OnChannelWritable(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.aM(channel.GetChannelArgs());
 			}

@@ -21,12 +21,12 @@ namespace SshTransport
 		protected internal abstract void OnNewKeysSent();
 		protected internal abstract void OnNewKeysReceived();
 		protected internal abstract string NegotiateAlgorithm(string[] local, string[] remote);
-		protected internal abstract void OnChannelClosed(SshChannel2 channel);
-		protected internal abstract void OnChannelData(SshChannel2 channel, SshPacket packet);
+		protected internal abstract void OnChannelClosed(SshSessionChannel channel);
+		protected internal abstract void OnChannelData(SshSessionChannel channel, SshPacket packet);
 		protected internal abstract void AllowChannelOpen(string channelId, string channelType, byte[] data, bool[] accept);
-		protected internal abstract void OnChannelOpened(SshChannel2 channel);
-		protected internal abstract void HandleChannelRequest(SshChannel2 channel, string request, SshPacket packet, bool[] success);
-		protected internal abstract void HandleUnknownRequest(SshChannel2 channel, string request, SshPacket packet);
+		protected internal abstract void OnChannelOpened(SshSessionChannel channel);
+		protected internal abstract void HandleChannelRequest(SshSessionChannel channel, string request, SshPacket packet, bool[] success);
+		protected internal abstract void HandleUnknownRequest(SshSessionChannel channel, string request, SshPacket packet);
 		protected internal abstract void Log(string message);
 
 		/// <summary>
@@ -587,12 +587,12 @@ namespace SshTransport
 				try
 				{
 					System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
-					SshChannel2 channel;
+					SshSessionChannel channel;
 					PacketQueue idleChannels = new PacketQueue();
 					long now = BufferCopy.r();
 					while (keys.MoveNext())
 					{
-						channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
 						if (channel != null && channel.GetChannelFlags() > 0 && channel.GetByteCounter() > 0 && now > channel.GetByteCounter())
 						{
 							// enqueue the channel to be closed
@@ -605,7 +605,7 @@ namespace SshTransport
 					{
 						try
 						{
-							this.CloseChannel((SshChannel2) idleChannels.y(index));
+							this.CloseChannel((SshSessionChannel) idleChannels.y(index));
 						}
 						catch (SshException error)
 						{
@@ -917,7 +917,7 @@ namespace SshTransport
 		/// </summary>
 		public void SendChannelMessage(String channelId, byte[] data)
 		{
-			SshChannel2 channel = GetChannelById(channelId);
+			SshSessionChannel channel = GetChannelById(channelId);
 			bool blocking = T() <= 0;
 			if (!blocking)
 			{
@@ -1644,7 +1644,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends an SSH_MSG_CHANNEL_DATA packet with the given data.
 		/// </summary>
-		protected internal virtual void SendChannelPacket(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal virtual void SendChannelPacket(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			SshPacket packet = CreatePacket(94);
 			packet.JK(channel.GetRemoteId());
@@ -1660,7 +1660,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the given data to the specified channel, waiting for window space.
 		/// </summary>
-		protected internal virtual void SendChannelDataChunked(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal virtual void SendChannelDataChunked(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			int sent = 0, chunk = 0;
 			while (sent < count)
@@ -1695,14 +1695,14 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the given data to the specified channel.
 		/// </summary>
-		protected internal void SendChannelData(SshChannel2 channel, byte[] data)
+		protected internal void SendChannelData(SshSessionChannel channel, byte[] data)
 		{
 			this.SendChannelDataChunked(channel, data, 0, data.Length);
 		}
 		/// <summary>
 		/// Sends the given data to the specified channel without blocking.
 		/// </summary>
-		protected internal void SendChannelBytes(SshChannel2 channel, byte[] data)
+		protected internal void SendChannelBytes(SshSessionChannel channel, byte[] data)
 		{
 			SendChannelWindowed(channel, data, 0, data.Length);
 		}
@@ -1710,7 +1710,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the given data to the specified channel without blocking.
 		/// </summary>
-		protected internal void SendChannelWindowed(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal void SendChannelWindowed(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			channel.SetExitStatus(0);
 			int chunk;
@@ -1779,13 +1779,13 @@ namespace SshTransport
 			catch (SshException error)
 			{
 				System.Collections.IEnumerator keys;
-				SshChannel2 channel;
+				SshSessionChannel channel;
 				if (error.G() == 135)
 				{
 					keys = CollectionUtil.G(Channels);
 					while (keys.MoveNext())
 					{
-						channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
 						channel.SetPendingRequests(channel.GetPendingRequests() | 4);
 					}
 					blockedOutput.O(data, ct(), count - ct());
@@ -2818,17 +2818,17 @@ namespace SshTransport
 		/// <summary>
 		/// Asks the SSH server for a new channel to be used for port forwarding.
 		/// </summary>
-		public SshChannel2 OpenChannel(String host, int port, String originHost, int originPort)
+		public SshSessionChannel OpenChannel(String host, int port, String originHost, int originPort)
 		{
-			SshChannel2 channel = this.CreateDirectChannel();
+			SshSessionChannel channel = this.CreateDirectChannel();
 			this.SendChannelOpenRequest(channel, host, port, originHost, originPort);
-			SshChannel2 retVal = channel;
+			SshSessionChannel retVal = channel;
 			return retVal;
 		}
 		/// <summary>
 		/// Makes a forwarding request to the server for a channel.
 		/// </summary>
-		public void SendChannelOpenRequest(SshChannel2 channel, String host, int port, String originHost, int originPort)
+		public void SendChannelOpenRequest(SshSessionChannel channel, String host, int port, String originHost, int originPort)
 		{
 			object[] extra;
 			object[] values = new object[4];
@@ -2846,7 +2846,7 @@ namespace SshTransport
 		/// For "direct-tcpip" and "forwarded-tcpip" channels, extra holds the host and port to connect to
 		/// followed by the originating host and port (see IETF RFC 4254).
 		/// </remarks>
-		public void SendChannelRequest(SshChannel2 channel, object[] extra)
+		public void SendChannelRequest(SshSessionChannel channel, object[] extra)
 		{
 			string channelType;
 			SshPacket request, reply;
@@ -2904,15 +2904,15 @@ namespace SshTransport
 		/// <summary>
 		/// Generates a new forwarding channel not bound to any port.
 		/// </summary>
-		public SshChannel2 CreateDirectChannel()
+		public SshSessionChannel CreateDirectChannel()
 		{
-			SshChannel2 retVal = CreateChannel("direct-tcpip");
+			SshSessionChannel retVal = CreateChannel("direct-tcpip");
 			return retVal;
 		}
 		/// <summary>
 		/// Creates and registers a local channel of the given type.
 		/// </summary>
-		public virtual SshChannel2 CreateChannel(String channelType)
+		public virtual SshSessionChannel CreateChannel(String channelType)
 		{
 			int index = CurrentChannelIndex;
 			while (CollectionUtil.i(Channels, String.Concat(index)) != null)
@@ -2926,10 +2926,10 @@ namespace SshTransport
 
 			CurrentChannelIndex = index;
 			Log("Attempting to open \"" + channelType + "\" channel [" + index + "].");
-			SshChannel2 channel = this.CreateChannelObject(this, channelType, String.Concat(index));
+			SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 			channel.SetLocal(index, maxWindowSize, maxPacketSize);
 			CollectionUtil.n(Channels, String.Concat(index), channel);
-			SshChannel2 retVal = channel;
+			SshSessionChannel retVal = channel;
 			return retVal;
 		}
 
@@ -2966,7 +2966,7 @@ namespace SshTransport
 			}
 			else
 			{
-				SshChannel2 channel = this.CreateChannelObject(this, channelType, String.Concat(index));
+				SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 				channel.SetLocal(CurrentChannelIndex, 1048576, 16384);
 				channel.SetRemote(remoteId, remoteWindow, remoteMaxPacket);
 				CollectionUtil.n(Channels, String.Concat(index), channel);
@@ -2983,34 +2983,34 @@ namespace SshTransport
 		/// <summary>
 		/// Instantiates a new channel.
 		/// </summary>
-		protected internal virtual SshChannel2 CreateChannelObject(SshTransportBase transport, String channelType, String channelId)
+		protected internal virtual SshSessionChannel CreateChannelObject(SshTransportBase transport, String channelType, String channelId)
 		{
-			SshChannel2 channel = new SshChannel2(transport, channelType, channelId ?? "");
+			SshSessionChannel channel = new SshSessionChannel(transport, channelType, channelId ?? "");
 			return channel;
 		}
 
 		/// <summary>
 		/// Retrieves a channel.
 		/// </summary>
-		protected internal SshChannel2 GetChannelById(String channelId)
+		protected internal SshSessionChannel GetChannelById(String channelId)
 		{
-			SshChannel2 retVal;
+			SshSessionChannel retVal;
 			if (!Channels.ContainsKey(channelId))
 			{
 				throw new SshException(1021, "Invalid channel id.");
 			}
-			retVal = (SshChannel2) CollectionUtil.i(Channels, channelId);
+			retVal = (SshSessionChannel) CollectionUtil.i(Channels, channelId);
 			return retVal;
 		}
 
 		/// <summary>
 		/// Retrieves the channel that the packet refers to.
 		/// </summary>
-		protected internal SshChannel2 GetChannelFromPacket(SshPacket packet, bool consumeWindow)
+		protected internal SshSessionChannel GetChannelFromPacket(SshPacket packet, bool consumeWindow)
 		{
 			string channelId = string.Concat(packet.xi());
-			SshChannel2 channel;
-			SshChannel2 result;
+			SshSessionChannel channel;
+			SshSessionChannel result;
 			if (!Channels.ContainsKey(channelId))
 			{
 				if (ignoreInvalidPackets)
@@ -3025,7 +3025,7 @@ namespace SshTransport
 			}
 			else
 			{
-				channel = (SshChannel2) CollectionUtil.i(Channels, channelId);
+				channel = (SshSessionChannel) CollectionUtil.i(Channels, channelId);
 				if (consumeWindow)
 				{
 					int length = packet.n();
@@ -3046,7 +3046,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends an SSH_MSG_CHANNEL_WINDOW_ADJUST packet.
 		/// </summary>
-		protected internal void SendWindowAdjust(SshChannel2 channel)
+		protected internal void SendWindowAdjust(SshSessionChannel channel)
 		{
 			int increment = maxWindowSize - channel.GetLocalWindow();
 
@@ -3062,7 +3062,7 @@ namespace SshTransport
 		/// <summary>
 		/// Closes the specified channel, sending an EOF first if configured.
 		/// </summary>
-		public void CloseChannel(SshChannel2 channel)
+		public void CloseChannel(SshSessionChannel channel)
 		{
 			if (sendEofBeforeClose)
 			{
@@ -3134,7 +3134,7 @@ namespace SshTransport
 			return retVal;
 		}
 
-		protected internal virtual void ProcessChannelWindow(SshChannel2 channel, int increment)
+		protected internal virtual void ProcessChannelWindow(SshSessionChannel channel, int increment)
 		{
 			channel.ReplenishRemoteWindow(increment);
 
@@ -3154,7 +3154,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the outstanding data buffered on the channel.
 		/// </summary>
-		private void FlushPendingData(SshChannel2 channel)
+		private void FlushPendingData(SshSessionChannel channel)
 		{
 			int remaining = channel.GetChannelData().Length;
 			while (remaining > 0)
@@ -3226,10 +3226,10 @@ namespace SshTransport
 			}
 
 			System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
-			SshChannel2 channel;
+			SshSessionChannel channel;
 			while (keys.MoveNext())
 			{
-				channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+				channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
 				if (flag == 1)
 				{
 					channel.SetPendingRequests(channel.GetPendingRequests() & -5);
@@ -3250,7 +3250,7 @@ namespace SshTransport
 		/// </summary>
 		protected internal virtual bool ProcessMessage(SshPacket packet)
 		{
-			SshChannel2 channel = null;
+			SshSessionChannel channel = null;
 			keepAliveDeadline = BufferCopy.r() + GetKeepAliveInterval() * 1000;
 			keepAliveCount = 0;
 			if (this.RekeyPending && GetMessageType(packet) == 20)
@@ -3317,7 +3317,7 @@ namespace SshTransport
 					System.Collections.IEnumerator values = CollectionUtil.T(Channels.Values);
 					while (values.MoveNext())
 					{
-						SshChannel2 openChannel = (SshChannel2) values.Current;
+						SshSessionChannel openChannel = (SshSessionChannel) values.Current;
 						if (openChannel.GetLocalWindow() <= 0)
 						{
 							SendWindowAdjust(openChannel);
@@ -4147,21 +4147,21 @@ namespace SshTransport
 		/// <summary>
 		/// Called when the remote end sends EOF on a channel.
 		/// </summary>
-		protected internal virtual void OnChannelEof(SshChannel2 channel)
+		protected internal virtual void OnChannelEof(SshSessionChannel channel)
 		{
 		}
 
 		/// <summary>
 		/// Called when extended data arrives on a channel.
 		/// </summary>
-		protected internal virtual void OnChannelExtendedData(SshChannel2 channel, SshPacket packet)
+		protected internal virtual void OnChannelExtendedData(SshSessionChannel channel, SshPacket packet)
 		{
 		}
 
 		/// <summary>
 		/// Called when a channel is ready for more data.
 		/// </summary>
-		protected internal virtual void OnChannelWritable(SshChannel2 channel)
+		protected internal virtual void OnChannelWritable(SshSessionChannel channel)
 		{
 		}
 

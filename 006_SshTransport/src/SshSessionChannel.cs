@@ -6,7 +6,7 @@ namespace SshTransport {
 /// One tunnel channel: local and remote flow-control windows, buffering of incoming data and
 /// end-of-data and close messages.
 /// </summary>
-internal sealed class SshChannel2 : ChannelBase {
+internal sealed class SshSessionChannel : ChannelBase {
   public long GetByteCounter() { return byteCounter; }
   public void SetByteCounter(long byteCounter) { this.byteCounter = byteCounter; }
 
@@ -69,7 +69,7 @@ internal sealed class SshChannel2 : ChannelBase {
   private int channelFlags = 0;
   private long byteCounter = 0;
   private int pendingRequests = 0, exitStatus = 0;
-  internal SshChannel2(SshTransportBase ch, string type, string data) {
+  internal SshSessionChannel(SshTransportBase ch, string type, string data) {
     this.transport = ch;
     this.channelType = type;
     this.channelArgs = data;
