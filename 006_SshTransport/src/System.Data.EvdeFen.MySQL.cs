@@ -13,7 +13,7 @@ namespace SshTransport {
         public SocketFacade(String host, int port) {
             this.host = host;
             this.port = port;
-            connection = new TcpConnection2(host, port); 
+            connection = new TcpChannel(host, port); 
         }
         public void SwitchToSsh(bool secure) {
             if (secure) {
@@ -98,7 +98,7 @@ namespace SshTransport {
             connection.Initialize();
         }
         public void SetListener(IConnectionListener listener) {
-            if (connection is TcpConnection2) (( TcpConnection2)connection).SetListener(listener);
+            if (connection is TcpChannel) (( TcpChannel)connection).SetListener(listener);
         }
     }
     internal class BufferedStreamAdapter : BinaryReaderBase {
@@ -111,7 +111,7 @@ namespace SshTransport {
         public override void Skip(int c) { byte[] skipped = new byte[c]; this.buffer.v(skipped,c); }
         public override int ReadRaw(byte[] BlockArray, int Pos, int Num) { return this.buffer.K(BlockArray,Pos,Num); }
     }
-    internal sealed class TcpConnection2 : IConnectionListener, IConnection {
+    internal sealed class TcpChannel : IConnectionListener, IConnection {
         private String serverCertificate;
         private String serverHostName;
         private int bufferSize;
@@ -122,7 +122,7 @@ namespace SshTransport {
         private IConnectionListener listener;
         private ILogger logger=null;
         private readonly SocketEngine engine;
-        public TcpConnection2(String host, int port) {
+        public TcpChannel(String host, int port) {
             engine = new SocketEngine(this);
             engine.A("MaxLineLength=" + 4096);
             if (host != null && host.IndexOf(":") > -1) {

@@ -9,7 +9,7 @@ using EvdeFen.Sql;
 namespace SshTransport
 {
 	/// <summary>
-	/// A transport under SocketFacade: a plain TCP connection (TcpConnection2) or an SSH channel
+	/// A transport under SocketFacade: a plain TCP connection (TcpChannel) or an SSH channel
 	/// (SshChannel).
 	/// </summary>
 	internal interface IConnection
@@ -65,7 +65,7 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The TCP client under TcpConnection2: connects to the remote host and port (P(true)), directly
+	/// The TCP client under TcpChannel: connects to the remote host and port (P(true)), directly
 	/// or through a firewall (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5), sends
 	/// (m, k), hands every block it receives to the listener's OnDataIn from a reader thread, and
 	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (x), using the
