@@ -1428,7 +1428,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         return result;
     }
 
-    public virtual IConnectionState[] GetCertificateChain(string alias)
+    public virtual PemCertificate[] GetCertificateChain(string alias)
     {
         var chain = new ObjectList2();
         Certificate certificate = null;
@@ -1452,11 +1452,11 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
 
         if (certificate != null)
         {
-            chain.Add(new IConnectionState(StringHelper.ToPem(GetCertificateBytes(certificate), "CERTIFICATE")));
+            chain.Add(new PemCertificate(StringHelper.ToPem(GetCertificateBytes(certificate), "CERTIFICATE")));
             BuildChain(certificate, chain);
         }
 
-        IConnectionState[] result = (IConnectionState[])chain.ToArray(typeof(IConnectionState));
+        PemCertificate[] result = (PemCertificate[])chain.ToArray(typeof(PemCertificate));
         return result;
     }
 
@@ -1484,7 +1484,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 continue;
             }
 
-            IConnectionState issuer = new IConnectionState(StringHelper.ToPem(GetCertificateBytes(entry.Certificate), "CERTIFICATE"));
+            PemCertificate issuer = new PemCertificate(StringHelper.ToPem(GetCertificateBytes(entry.Certificate), "CERTIFICATE"));
 
             try
             {
@@ -1510,7 +1510,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         }
     }
 
-    public virtual void AddCertificate(string alias, int format, int flags, int usage, IConnectionState certificate, CertificateResult details, ObjectList2 extensions, string password, int keySize, string algorithm)
+    public virtual void AddCertificate(string alias, int format, int flags, int usage, PemCertificate certificate, CertificateResult details, ObjectList2 extensions, string password, int keySize, string algorithm)
     {
         throw new CryptoWrapException(702, "Functionality not available");
     }
@@ -1530,7 +1530,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         throw new CryptoWrapException(702, "Functionality not available");
     }
 
-    public virtual void AddCertificateWithKey(string alias, int format, int flags, int usage, IConnectionState certificate, CertificateResult details, ObjectList2 extensions, string password, int keySize, string algorithm)
+    public virtual void AddCertificateWithKey(string alias, int format, int flags, int usage, PemCertificate certificate, CertificateResult details, ObjectList2 extensions, string password, int keySize, string algorithm)
     {
         throw new CryptoWrapException(702, "Functionality not available");
     }

@@ -963,7 +963,7 @@ namespace SshTransport
 
             return r;
         }
-        public static CipherSuite SelectBestSuite(System.Int32[] d, IConnectionState m, System.String r, System.Boolean v, System.Boolean aa, System.Boolean ab)
+        public static CipherSuite SelectBestSuite(System.Int32[] d, PemCertificate m, System.String r, System.Boolean v, System.Boolean aa, System.Boolean ab)
         {
             System.Boolean ac = r.IndexOf("*") >= 0;
             ObjectList2 ad = new ObjectList2();

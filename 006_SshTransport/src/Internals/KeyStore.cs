@@ -81,11 +81,11 @@ namespace SshTransport
 	}
 
 	/// <summary>A PEM-armoured certificate of a chain.</summary>
-	internal class IConnectionState
+	internal class PemCertificate
 	{
 		public readonly byte[] Data;
 
-		public IConnectionState(byte[] pem) { Data = pem; }
+		public PemCertificate(byte[] pem) { Data = pem; }
 
 		/// <summary>The type of the certificate's key: 1 RSA, 2 DSA, 3 EC (0 another).</summary>
 		public int CO()
@@ -1114,7 +1114,7 @@ namespace SshTransport
 		}
 
 		/// <summary>True when the issuer's key checks the certificate's signature.</summary>
-		public static bool VerifySignature(CertificateStructure certificate, IConnectionState issuer)
+		public static bool VerifySignature(CertificateStructure certificate, PemCertificate issuer)
 		{
 			var issuerCertificate = new Org.BouncyCastle.X509.X509Certificate(BcCertificate.GetInstance(DecodePem(issuer.Data)));
 			try
