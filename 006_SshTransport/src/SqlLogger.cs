@@ -11,7 +11,7 @@ namespace SshTransport
 	{
         private int logLevel = 0;
 		private string logTarget = null;
-		internal LogSink2 sink;
+		internal LogFileSink sink;
 		private SqlTextBuilder targetText = new SqlTextBuilder();
 
 		public SqlLogger()
@@ -148,7 +148,7 @@ namespace SshTransport
 			{
 				if (sink == null)
 				{
-					sink = LogSink2.P(targetText.V(), logLevel, logTarget);
+					sink = LogFileSink.P(targetText.V(), logLevel, logTarget);
 				}
 
 				if (sink != null)

@@ -200,14 +200,14 @@ namespace SshTransport
 	/// <summary>
 	/// Appends log entries to a file; P opens the sink for a file name, G writes one entry.
 	/// </summary>
-	internal class LogSink2
+	internal class LogFileSink
 	{
 		private string path;
 
-		public static LogSink2 P(string path, int level, string target)
+		public static LogFileSink P(string path, int level, string target)
 		{
 			if (string.IsNullOrEmpty(path)) return null;
-			LogSink2 sink = new LogSink2();
+			LogFileSink sink = new LogFileSink();
 			sink.path = path;
 			return sink;
 		}
