@@ -60,7 +60,7 @@ namespace SshTransport
 		public string cipherSuiteList = "*";
 		public int enabledProtocols = 4032;
 		public int tlsBufferSize = 1024;
-		private Certificate2 serverCertificate = null;
+		private TlsCertificate serverCertificate = null;
 		private ConnectionOptions connectionOptions = null;
 		private object sslSession = null;
 		private string tls12SignatureAlgorithms = "sha1-rsa,sha1-dsa,sha224-rsa,sha224-dsa,sha256-rsa,sha256-dsa,sha384-rsa,sha384-dsa,sha512-rsa,sha512-dsa";
@@ -70,9 +70,9 @@ namespace SshTransport
 		private string tls13SignatureAlgorithms = "rsa_pkcs1_sha256,rsa_pkcs1_sha384,rsa_pkcs1_sha512";
 		private string tls13DheGroups = "ffdhe_2048,ffdhe_3072";
 		public string sslProvider = "*";
-		private Certificate2 cachedCertificate = null;
-		protected internal Certificate2 preferredCertificate = null;
-		protected internal Certificate2 sslCertificate = null;
+		private TlsCertificate cachedCertificate = null;
+		protected internal TlsCertificate preferredCertificate = null;
+		protected internal TlsCertificate sslCertificate = null;
 		protected internal int handshakeState = 0;
 		private int sslMode = 3;
 		protected internal int effectiveSslMode = 3;
@@ -1081,19 +1081,19 @@ namespace SshTransport
 			useDefaultCredentials = value;
 		}
 
-		public Certificate2 GetCachedCertificate()
+		public TlsCertificate GetCachedCertificate()
 		{
-			Certificate2 value = cachedCertificate;
+			TlsCertificate value = cachedCertificate;
 			return value;
 		}
 
-		public Certificate2 GetSslCertificate()
+		public TlsCertificate GetSslCertificate()
 		{
-			Certificate2 value = sslCertificate;
+			TlsCertificate value = sslCertificate;
 			return value;
 		}
 
-		public void SetSslCertificate(Certificate2 certificate)
+		public void SetSslCertificate(TlsCertificate certificate)
 		{
 			if (certificate != null)
 			{
@@ -1167,9 +1167,9 @@ namespace SshTransport
 			return value;
 		}
 
-		public Certificate2 GetServerCertificate()
+		public TlsCertificate GetServerCertificate()
 		{
-			Certificate2 value = serverCertificate;
+			TlsCertificate value = serverCertificate;
 			return value;
 		}
 
@@ -3517,8 +3517,8 @@ namespace SshTransport
 				WaitForEventQueue();
 				return;
 			}
-			Certificate2 cached = this.GetCachedCertificate();
-			Certificate2 received = new Certificate2(certificateData);
+			TlsCertificate cached = this.GetCachedCertificate();
+			TlsCertificate received = new TlsCertificate(certificateData);
 			// acceptAnyServerCert overrides every check. A cached certificate or a preferred
 			// certificate is accepted only if its encoding is "*" or exactly matches the server's.
 			if (acceptAnyServerCert)

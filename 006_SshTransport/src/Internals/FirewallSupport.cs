@@ -534,12 +534,12 @@ namespace SshTransport
 	}
 
 	/// <summary>A certificate of the TLS layer: CK has a private key, Cu its native handle, i its encoding.</summary>
-	internal class Certificate2
+	internal class TlsCertificate
 	{
 		internal readonly X509Certificate2 Certificate;
 
-		public Certificate2(byte[] encoded) { Certificate = encoded == null || encoded.Length == 0 ? null : new X509Certificate2(encoded); }
-		public Certificate2(X509Certificate2 certificate) { Certificate = certificate; }
+		public TlsCertificate(byte[] encoded) { Certificate = encoded == null || encoded.Length == 0 ? null : new X509Certificate2(encoded); }
+		public TlsCertificate(X509Certificate2 certificate) { Certificate = certificate; }
 
 		public bool CK() { return Certificate != null && Certificate.HasPrivateKey; }
 		public IntPtr Cu() { return Certificate == null ? IntPtr.Zero : Certificate.Handle; }

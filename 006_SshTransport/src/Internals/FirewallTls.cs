@@ -33,7 +33,7 @@ namespace SshTransport
 	internal abstract class SecureChannel
 	{
 		private FirewallTcpClient client;
-		private Certificate2 certificate;
+		private TlsCertificate certificate;
 		private object session;
 		private int protocols = 4032;
 		private string serverName = "";
@@ -47,7 +47,7 @@ namespace SshTransport
 		protected internal ConnectionException ctv;
 
 		public void WM(FirewallTcpClient value) { client = value; }
-		public void Wh(Certificate2 value) { certificate = value; }
+		public void Wh(TlsCertificate value) { certificate = value; }
 		public void Wp(bool value) { }
 		public void WL(object value) { session = value; }
 		public void WN(ConnectionOptions value) { }
@@ -331,7 +331,7 @@ namespace SshTransport
 		public NtlmSession(bool server, bool useSystemSspi, bool extendedProtection) { }
 
 		public void S(bool value) { useNtlmV2 = value; }
-		public void i(Certificate2 serverCertificate) { }
+		public void i(TlsCertificate serverCertificate) { }
 		public void D(bool value) { noLmResponse = value; }
 		public string i() { return user; }
 		public string j() { return user; }
