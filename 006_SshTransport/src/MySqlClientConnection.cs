@@ -385,7 +385,7 @@ namespace SshTransport {
       if (results.Next()) {
         // Column 2 of the SHOW CREATE result holds the routine's definition text. When it is
         // empty, the routine is treated as unknown.
-        string definition = (string)results.GetValue(2, (int)FieldType.String);
+        string definition = (string)results.GetValue(2, FieldType.String);
 
         if (SecurityHelpers.IsNullOrEmpty(definition)) {
           throw LocalizedMessages.CreateException("CallSP", "Unknown store procedure '{0}'.", table.GetFullName());
@@ -740,8 +740,8 @@ namespace SshTransport {
       statement.Execute(results);
 
       while (results.Next()) {
-        name = (String)results.GetValue(0, (int)FieldType.String);
-        value = (String)results.GetValue(1, (int)FieldType.String);
+        name = (String)results.GetValue(0, FieldType.String);
+        value = (String)results.GetValue(1, FieldType.String);
 
         if (name != null && value != null) {
           map.AddJavaCharsetMapping(name, value);
@@ -765,8 +765,8 @@ namespace SshTransport {
       statement.Execute(results);
 
       while (results.Next()) {
-        id = (int)(results.GetValue(2, (int)FieldType.Int32) ?? 0);
-        name = (String)results.GetValue(1, (int)FieldType.String);
+        id = (int)(results.GetValue(2, FieldType.Int32) ?? 0);
+        name = (String)results.GetValue(1, FieldType.String);
 
         if (name != null) {
           map.AddCodePageMapping(id, name);
@@ -1006,71 +1006,71 @@ namespace SshTransport {
     private static int ParseCertStoreType(string value) {
       if (value != null) {
         if (PathHelpers.EqualsIgnoreCase(value, "USER")) {
-          return (int)CertStoreType.User;
+          return CertStoreType.User;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "MACHINE")) {
-          return (int)CertStoreType.Machine;
+          return CertStoreType.Machine;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PFXFILE")) {
-          return (int)CertStoreType.PfxFile;
+          return CertStoreType.PfxFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PFXBLOB")) {
-          return (int)CertStoreType.PfxBlob;
+          return CertStoreType.PfxBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "JKSFILE")) {
-          return (int)CertStoreType.JksFile;
+          return CertStoreType.JksFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "JKSBLOB")) {
-          return (int)CertStoreType.JksBlob;
+          return CertStoreType.JksBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PEMKEY_FILE")) {
-          return (int)CertStoreType.PemKeyFile;
+          return CertStoreType.PemKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PEMKEY_BLOB")) {
-          return (int)CertStoreType.PemKeyBlob;
+          return CertStoreType.PemKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PUBLIC_KEY_FILE")) {
-          return (int)CertStoreType.PublicKeyFile;
+          return CertStoreType.PublicKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PUBLIC_KEY_BLOB")) {
-          return (int)CertStoreType.PublicKeyBlob;
+          return CertStoreType.PublicKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "SSHPUBLIC_KEY_FILE")) {
-          return (int)CertStoreType.SshPublicKeyFile;
+          return CertStoreType.SshPublicKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "SSHPUBLIC_KEY_BLOB")) {
-          return (int)CertStoreType.SshPublicKeyBlob;
+          return CertStoreType.SshPublicKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "P7BFILE")) {
-          return (int)CertStoreType.P7bFile;
+          return CertStoreType.P7bFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PPKFILE")) {
-          return (int)CertStoreType.PpkFile;
+          return CertStoreType.PpkFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "XMLFILE")) {
-          return (int)CertStoreType.XmlFile;
+          return CertStoreType.XmlFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "XMLBLOB")) {
-          return (int)CertStoreType.XmlBlob;
+          return CertStoreType.XmlBlob;
         }
       }
 
-      return (int)CertStoreType.User;
+      return CertStoreType.User;
     }
   }
 }
