@@ -344,7 +344,7 @@ namespace SshTransport
                 else
                     writer.WriteByte(0);
                 // The database name is written only when bit 8 is set and the name is non-empty.
-                if ((capabilities & 8) > 0 && !SecurityHelpers.IsNullOrEmpty(database))
+                if ((capabilities & (int)CapabilityFlags.ConnectWithDb) > 0 && !SecurityHelpers.IsNullOrEmpty(database))
                     writer.WriteNullTerminatedString(database, (CharsetSettings)null);
                 // The plugin name is appended last, and only when bit 524288 is set.
                 if ((capabilities & 524288) <= 0)
