@@ -475,15 +475,15 @@ namespace SshTransport {
           byte marker = packet[4];
 
           if (marker == 255) {
-            ColumnDefinition error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
+            ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
 
             // Server error 1053 is raised as a ServerException instead of the generic localized
             // one. The same split is applied to the final auth reply.
-            if (error.GetColumnType() == 1053) {
-              throw new ServerException("Handshake", error.GetColumnName());
+            if (error.GetErrorCode() == 1053) {
+              throw new ServerException("Handshake", error.GetMessage());
             } else {
-              logger.Log(3, "Handshake", error.GetColumnName());
-              throw LocalizedMessages.CreateException("Handshake", error.GetColumnName());
+              logger.Log(3, "Handshake", error.GetMessage());
+              throw LocalizedMessages.CreateException("Handshake", error.GetMessage());
             }
           }
         }
@@ -576,16 +576,16 @@ namespace SshTransport {
         if (packetType == 0) {
           logger.Log(3, "Handshake", "Handshake OK.");
         } else if (packetType == 255) {
-          ColumnDefinition         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
-          String          message = error.GetColumnName();
+          ErrorPacket         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
+          String          message = error.GetMessage();
 
           logger.Log(0, "Error", message);
 
-          if (error.GetColumnType() == 1053) {
+          if (error.GetErrorCode() == 1053) {
             throw new ServerException("Handshake", message);
           }
 
-          throw new SerializationException("Handshake", "[" + error.GetTableName() + "] " + message);
+          throw new SerializationException("Handshake", "[" + error.GetSqlState() + "] " + message);
         } else {
           String          message = "Response: Unexpected packet from server.";
           logger.Log(0, "Error", message);

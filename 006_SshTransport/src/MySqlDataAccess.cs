@@ -1431,12 +1431,12 @@ namespace SshTransport
 				}
 				else if (type == 255)
 				{
-					ColumnDefinition sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
+					ErrorPacket sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
 					// Error code 1053 is raised as a ServerException; every other error becomes a
 					// SerializationException with the full display text.
-					if (sqlErrPacket.GetColumnType() == 1053)
+					if (sqlErrPacket.GetErrorCode() == 1053)
 					{
-						throw new ServerException("Statement", sqlErrPacket.GetColumnName());
+						throw new ServerException("Statement", sqlErrPacket.GetMessage());
 					}
 					else
 					{

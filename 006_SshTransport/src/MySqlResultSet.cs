@@ -150,11 +150,11 @@ namespace SshTransport
             // other code becomes a SerializationException.
             if (marker == 255)
             {
-              ColumnDefinition error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+              ErrorPacket error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
 
-              if (error.GetColumnType() == 1053)
+              if (error.GetErrorCode() == 1053)
               {
-                throw new ServerException("QueryResult", error.GetColumnName());
+                throw new ServerException("QueryResult", error.GetMessage());
               }
 
               throw new SerializationException("QueryResult", error.ToDisplayString());
@@ -450,13 +450,13 @@ namespace SshTransport
         {
           state = 2;
 
-          ColumnDefinition error = new ColumnDefinition();
+          ErrorPacket error = new ErrorPacket();
           try
           {
             error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
-            if (error.GetColumnType() == 1053)
+            if (error.GetErrorCode() == 1053)
             {
-              throw new ServerException("QueryResult", error.GetColumnName());
+              throw new ServerException("QueryResult", error.GetMessage());
             }
           }
           catch (PacketException s)

@@ -89,14 +89,14 @@ namespace SshTransport
 					}
 					else if (marker == 0xFF)
 					{
-						ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
-						if (error.GetColumnType() == 1053)
+						ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
+						if (error.GetErrorCode() == 1053)
 						{
-							throw new ServerException("Statement", error.GetColumnName());
+							throw new ServerException("Statement", error.GetMessage());
 						}
 						else
 						{
-							throw new SerializationException("Statement", error.GetColumnName());
+							throw new SerializationException("Statement", error.GetMessage());
 						}
 					}
 				}
@@ -149,8 +149,8 @@ namespace SshTransport
 				}
 				else if (marker == 0xFF)
 				{
-					ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), charsetId, encoding);
-					exception = new SerializationException("Statement", error.GetColumnName());
+					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), charsetId, encoding);
+					exception = new SerializationException("Statement", error.GetMessage());
 				}
 
 				request.K(updateCount, exception);
@@ -198,7 +198,7 @@ namespace SshTransport
 				}
 				else if (fieldCount == 0xFF)
 				{
-					ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
+					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
 					throw new SerializationException("Statement", error.ToDisplayString());
 				}
 			}

@@ -66,10 +66,9 @@ namespace SshTransport
 		}
 
 		/// <summary>
-		/// Error packet: FF, code, '#' and SQLSTATE, message. The code becomes the column type,
-		/// the SQLSTATE the table name and the message the column name of the returned definition.
+		/// Error packet: FF, code, '#' and SQLSTATE, message.
 		/// </summary>
-		public static ColumnDefinition T(BinaryReaderBase reader, int charsetId, Encoding encoding)
+		public static ErrorPacket T(BinaryReaderBase reader, int charsetId, Encoding encoding)
 		{
 			reader.Skip(4);
 			int marker = reader.ReadByte();
@@ -93,12 +92,12 @@ namespace SshTransport
 			}
 			int rest = reader.GetRemainingLength();
 			string message = BinaryReaderBase.DecodeString(reader.ReadBytes(rest), 0, rest, encoding ?? Encoding.UTF8);
-			ColumnDefinition error = new ColumnDefinition();
+			ErrorPacket error = new ErrorPacket();
 			error.Initialize(code, null, state, message);
 			return error;
 		}
 
-		public static ColumnDefinition ReadErrorPacket(BinaryReaderBase reader, int charsetId, Encoding encoding)
+		public static ErrorPacket ReadErrorPacket(BinaryReaderBase reader, int charsetId, Encoding encoding)
 		{
 			return T(reader, charsetId, encoding);
 		}

@@ -1,43 +1,43 @@
 namespace SshTransport
 {
-	internal class ColumnDefinition : FieldHeaderBase
+	internal class ErrorPacket : FieldHeaderBase
 	{
-		private short columnType;
+		private short errorCode;
 
 		private string charset;
 
-		private string tableName;
+		private string sqlState;
 
-		private string columnName;
+		private string message;
 
 		/// <summary>
 		/// Always returns 0.
 		/// </summary>
-		public int Initialize(short cl, string cs, string tb, string na)
+		public int Initialize(short code, string cs, string state, string text)
 		{
-			columnType = cl;
+			errorCode = code;
 			charset = cs;
-			tableName = tb;
-			columnName = na;
+			sqlState = state;
+			message = text;
 			int result = 0;
 			return result;
 		}
 
-		public short GetColumnType()
+		public short GetErrorCode()
 		{
-			short result = columnType;
+			short result = errorCode;
 			return result;
 		}
 
-		public string GetTableName()
+		public string GetSqlState()
 		{
-			string result = tableName;
+			string result = sqlState;
 			return result;
 		}
 
-		public string GetColumnName()
+		public string GetMessage()
 		{
-			string result = columnName;
+			string result = message;
 			return result;
 		}
 
@@ -48,13 +48,13 @@ namespace SshTransport
 		public string ToDisplayString()
 		{
 			TextBuffer sb = new TextBuffer();
-			if (GetTableName() != null)
+			if (GetSqlState() != null)
 			{
-				sb.Ld("[").Ld(GetTableName()).Ld("] ");
+				sb.Ld("[").Ld(GetSqlState()).Ld("] ");
 			}
-			if (GetColumnName() != null)
+			if (GetMessage() != null)
 			{
-				sb.Ld(GetColumnName()).Ld(" (").Ld((object)GetColumnType()).Ld(")");
+				sb.Ld(GetMessage()).Ld(" (").Ld((object)GetErrorCode()).Ld(")");
 			}
 			string result = sb.ToString();
 			return result;
