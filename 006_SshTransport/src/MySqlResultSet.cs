@@ -527,11 +527,11 @@ namespace SshTransport
     /// <summary>
     /// Parameter columns come first, then result columns.
     /// </summary>
-    public void LoadColumnSets(int colCount, int paramCnt)
+    public void LoadColumnSets(int parameterCount, int columnCount)
     {
-      parameterColumns = ReadColumns(colCount);
+      parameterColumns = ReadColumns(parameterCount);
 
-      columns = ReadColumns(paramCnt);
+      columns = ReadColumns(columnCount);
 
       rowBuffer.ClearParameters();
     }

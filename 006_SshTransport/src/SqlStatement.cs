@@ -191,10 +191,10 @@ namespace SshTransport
 
 				if (fieldCount == 0x00)
 				{
-					EofPacket header = PacketParser.G(new ByteArrayReader(response));
-					result.SetPosition(header.GetSequenceId());
+					PrepareOkPacket header = PacketParser.G(new ByteArrayReader(response));
+					result.SetPosition(header.GetStatementId());
 					result.Reset(connection, buffer);
-					result.LoadColumnSets((int)header.GetStatusFlags(), (int)header.GetWarningCount());
+					result.LoadColumnSets(header.GetParameterCount(), header.GetColumnCount());
 				}
 				else if (fieldCount == 0xFF)
 				{

@@ -128,10 +128,8 @@ namespace SshTransport
 
 		/// <summary>
 		/// Prepare-OK packet: 00, statement id, column count, parameter count, filler, warnings.
-		/// The statement id is kept as the sequence id, the parameter count as the status flags and
-		/// the column count as the warning count, as SqlStatement.Prepare reads them.
 		/// </summary>
-		public static EofPacket G(BinaryReaderBase reader)
+		public static PrepareOkPacket G(BinaryReaderBase reader)
 		{
 			reader.Skip(4);
 			short marker = (short)reader.ReadByte();
@@ -144,7 +142,7 @@ namespace SshTransport
 				reader.ReadByte();
 				warnings = (short)reader.ReadUInt16();
 			}
-			return new EofPacket(marker, statementId, columns, parameters, warnings);
+			return new PrepareOkPacket(marker, statementId, columns, parameters, warnings);
 		}
 
 		/// <summary>
