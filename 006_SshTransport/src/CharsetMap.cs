@@ -6,8 +6,8 @@ namespace SshTransport {
     /// Cleared by LoadDefaults, so it must be set again after Reset.
     /// </summary>
     private MySqlMessenger messenger;
-    private int clientCharsetId;
-    private int serverCharsetId;
+    private int serverCapabilities;
+    private int clientCapabilities;
     private CharsetSettings resultCharset;
     private CharsetSettings clientCharset;
     private string sessionTimeZone;
@@ -35,7 +35,7 @@ namespace SshTransport {
  /// Resets only this instance's state; the static charset table is shared by every instance and
  /// filled once, while it is still empty, so later calls and Reset reuse it unchanged.
  /// </summary>
- internal void LoadDefaults(){  messenger=null;   clientCharsetId=0; serverCharsetId=0; timeZoneAliases.S(); lock(syncRoot){ if (charsets.n()==0){
+ internal void LoadDefaults(){  messenger=null;   serverCapabilities=0; clientCapabilities=0; timeZoneAliases.S(); lock(syncRoot){ if (charsets.n()==0){
 // Arguments are the server name, the .NET encoding name, the code page and a per-character byte
 // count. In the multi-byte rows that count is the longest sequence the set can use, for example 3
 // for utf8 and 4 for utf8mb4.
@@ -117,10 +117,10 @@ dotNetCharsetNames.i();
  codePages.i();
 codePageCharsetNames.i();
 }
- internal void SetConnectionSettings(MySqlMessenger a){
+ internal void SetMessenger(MySqlMessenger a){
 messenger=a;
 }
- internal MySqlMessenger GetConnectionSettings(){ 
+ internal MySqlMessenger GetMessenger(){ 
 MySqlMessenger a=messenger;
 return a;
 ; }
@@ -128,18 +128,18 @@ return a;
  /// Aliases are kept per instance and are cleared by Reset.
  /// </summary>
  internal void AddTimeZoneAlias(string a){ timeZoneAliases.eY(a); }
- internal void SetServerCharsetId(int a){
-serverCharsetId=a;
+ internal void SetClientCapabilities(int a){
+clientCapabilities=a;
 }
- internal int GetServerCharsetId(){ 
-int a=serverCharsetId;
+ internal int GetClientCapabilities(){ 
+int a=clientCapabilities;
 return a;
 ; }
- internal void SetClientCharsetId(int a){
-clientCharsetId=a;
+ internal void SetServerCapabilities(int a){
+serverCapabilities=a;
 }
- internal int GetClientCharsetId(){ 
-int a=clientCharsetId;
+ internal int GetServerCapabilities(){ 
+int a=serverCapabilities;
 return a;
 ; }
  /// <summary>
@@ -186,7 +186,7 @@ return a;
  /// </summary>
  public System.Text.Encoding GetClientEncoding() { System.Text.Encoding a = (clientCharset==null ? System.Text.Encoding.UTF8 : clientCharset.GetEncoding()); return a; }
     /// <summary>
-    /// Same as a new instance: clears the ids, the messenger and all per-instance mappings.
+    /// Same as a new instance: clears the capability flags, the messenger and all per-instance mappings.
     /// </summary>
     public void Reset() { LoadDefaults(); }
 

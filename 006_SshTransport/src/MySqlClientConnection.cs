@@ -106,8 +106,8 @@ namespace SshTransport {
       firewallType = 0;
       timeout = 30;
       session = new CharsetMap();
-      session.SetServerCharsetId(763525);
-      session.SetClientCharsetId(0);
+      session.SetClientCapabilities(763525);
+      session.SetServerCapabilities(0);
       serverCharacterSet = 0;
       logger = new SqlLogger();
       messenger = new MySqlMessenger(server.GetText(), port);
@@ -238,10 +238,10 @@ namespace SshTransport {
       int              flags;
 
       currentSession = session;
-      existing = currentSession.GetConnectionSettings();
+      existing = currentSession.GetMessenger();
 
       if (existing == null) {
-        session.SetConnectionSettings(messenger);
+        session.SetMessenger(messenger);
       }
 
       host = server.GetText();
@@ -293,13 +293,13 @@ namespace SshTransport {
       // The capability bits must be set before OpenSocket and PerformHandshake. Both the SSL
       // request and the handshake response send these values.
       if (secure) {
-        flags = session.GetServerCharsetId();
-        session.SetServerCharsetId(flags | (int)CapabilityFlags.Ssl);
+        flags = session.GetClientCapabilities();
+        session.SetClientCapabilities(flags | (int)CapabilityFlags.Ssl);
       }
 
       if (database.GetLength() > 0) {
-        flags = session.GetServerCharsetId();
-        session.SetServerCharsetId(flags | (int)CapabilityFlags.ConnectWithDb);
+        flags = session.GetClientCapabilities();
+        session.SetClientCapabilities(flags | (int)CapabilityFlags.ConnectWithDb);
       }
 
       if (useSsh) {
@@ -340,7 +340,7 @@ namespace SshTransport {
         return;
       }
 
-      MySqlMessenger current = session.GetConnectionSettings();
+      MySqlMessenger current = session.GetMessenger();
 
       if (current != null) {
         try {
@@ -475,7 +475,7 @@ namespace SshTransport {
           byte marker = packet[4];
 
           if (marker == 255) {
-            ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
+            ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetServerCapabilities(), CharsetInfo.DefaultEncoding);
 
             // Server error 1053 is raised as a ServerException instead of the generic localized
             // one. The same split is applied to the final auth reply.
@@ -494,7 +494,7 @@ namespace SshTransport {
         handshake = new HandshakePacket();
         ProtocolHelper.ReadHandshakeV10(packet, length, handshake);
 
-        session.SetClientCharsetId(handshake.GetCapabilities());
+        session.SetServerCapabilities(handshake.GetCapabilities());
         serverCharacterSet = handshake.GetCharacterSet();
 
         // The SSL request must go out before the handshake response, using sequence 1. The
@@ -502,7 +502,7 @@ namespace SshTransport {
         // credentials are written.
         if (secure) {
           writer = new PacketWriter();
-          ProtocolHelper.WriteSslRequestPacket(session.GetServerCharsetId(), maxPacketSize, writer);
+          ProtocolHelper.WriteSslRequestPacket(session.GetClientCapabilities(), maxPacketSize, writer);
           logger.Log(3, "Handshake", "SSL request packet is sending.");
           SendPacket(messenger, writer, sequence++, false);
           logger.Log(3, "Handshake", "Switching SSL mode.");
@@ -512,10 +512,10 @@ namespace SshTransport {
 
         String         pluginName = handshake.GetAuthPluginName();
         Byte[]         scramble = handshake.GetScramble();
-        int          clientFlags = session.GetClientCharsetId();
-        int          serverFlags = session.GetServerCharsetId();
+        int          serverFlags = session.GetServerCapabilities();
+        int          clientFlags = session.GetClientCapabilities();
         writer = new PacketWriter();
-        ProtocolHelper.WriteHandshakeResponse(pluginName, scramble, scramble.Length, clientFlags, serverFlags, maxPacketSize, user.GetText(), password.GetText(), database.GetText(), writer);
+        ProtocolHelper.WriteHandshakeResponse(pluginName, scramble, scramble.Length, serverFlags, clientFlags, maxPacketSize, user.GetText(), password.GetText(), database.GetText(), writer);
         logger.Log(3, "Handshake", "Handshake response packet is sending.");
         SendPacket(messenger, writer, sequence, true);
 
@@ -576,7 +576,7 @@ namespace SshTransport {
         if (packetType == 0) {
           logger.Log(3, "Handshake", "Handshake OK.");
         } else if (packetType == 255) {
-          ErrorPacket         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
+          ErrorPacket         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetServerCapabilities(), CharsetInfo.DefaultEncoding);
           String          message = error.GetMessage();
 
           logger.Log(0, "Error", message);

@@ -1389,7 +1389,7 @@ namespace SshTransport
 		private IResultSet ExecutePreparedStatement(Int32 fieldCount, QueryParameterCollection parameters, SqlTable table, ColumnInfo[] columns)
 		{
 			CharsetMap c = this.connection.GetSession();
-			MySqlMessenger clientPacket = c.GetConnectionSettings();
+			MySqlMessenger clientPacket = c.GetMessenger();
 
 			BinaryWriterBase packet = new MemoryBinaryWriter();
 
@@ -1411,7 +1411,7 @@ namespace SshTransport
 				// first byte falls through and the method returns null.
 				if (type == 0)
 				{
-					OkPacket sqlOkPacket = PacketParser.U(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
+					OkPacket sqlOkPacket = PacketParser.U(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 	
 					// Only a positive insert id produces a result with columns and the id; a zero
 					// id yields just the affected-row count.
@@ -1431,7 +1431,7 @@ namespace SshTransport
 				}
 				else if (type == 255)
 				{
-					ErrorPacket sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
+					ErrorPacket sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 					// Error code 1053 is raised as a ServerException; every other error becomes a
 					// SerializationException with the full display text.
 					if (sqlErrPacket.GetErrorCode() == 1053)

@@ -124,7 +124,7 @@ namespace SshTransport
             // an insert id of 0 or less is stored as null.
             if (marker == 0)
             {
-              OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+              OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
               hasMoreResults = ok.HasStatusFlag(8);
 
@@ -150,7 +150,7 @@ namespace SshTransport
             // other code becomes a SerializationException.
             if (marker == 255)
             {
-              ErrorPacket error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+              ErrorPacket error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
               if (error.GetErrorCode() == 1053)
               {
@@ -420,7 +420,7 @@ namespace SshTransport
 
         if (count == 0)
         {
-          OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+          OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
           state = 1;
 
@@ -453,7 +453,7 @@ namespace SshTransport
           ErrorPacket error = new ErrorPacket();
           try
           {
-            error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+            error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
             if (error.GetErrorCode() == 1053)
             {
               throw new ServerException("QueryResult", error.GetMessage());

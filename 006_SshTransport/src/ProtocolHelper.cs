@@ -290,7 +290,7 @@ namespace SshTransport
             }
         }
 
-        public static void WriteHandshakeResponse(string pluginName, byte[] seed, int serverCapabilities, int capabilities, int clientFlags, int maxPacketSize, string user, string password, string database, PacketWriter writer)
+        public static void WriteHandshakeResponse(string pluginName, byte[] seed, int seedLength, int capabilities, int clientFlags, int maxPacketSize, string user, string password, string database, PacketWriter writer)
         {
             // Without bit 524288, the native scramble is always used, whatever plugin name is
             // passed. With the bit set, an unknown name throws before anything is written.

@@ -50,7 +50,7 @@ namespace SshTransport
 				logger.Log(3, "SQL", sqlText);
 			}
 
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			if (packetLayer == null)
 			{
 				throw LocalizedMessages.CreateException("Execute", "The connection is not open.", new object[0]);
@@ -89,7 +89,7 @@ namespace SshTransport
 					}
 					else if (marker == 0xFF)
 					{
-						ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
+						ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
 						if (error.GetErrorCode() == 1053)
 						{
 							throw new ServerException("Statement", error.GetMessage());
@@ -123,7 +123,7 @@ namespace SshTransport
 			int numResults = request.O();
 
 			BinaryWriterBase anyPacket = request.l();
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			ResponsePackets buffer = packetLayer.SendRequest(anyPacket.ToArray(), true);
 
 			if (buffer == null)
@@ -132,7 +132,7 @@ namespace SshTransport
 			}
 
 			System.Text.Encoding encoding = connection.GetClientEncoding();
-			int charsetId = connection.GetClientCharsetId();
+			int serverCapabilities = connection.GetServerCapabilities();
 
 			for (int i = 0; i < numResults; i++)
 			{
@@ -144,12 +144,12 @@ namespace SshTransport
 				int marker = ProtocolHelper.ReadPacketMarker(response, response.Length);
 				if (marker == 0x00)
 				{
-					OkPacket ok = PacketParser.U(new ByteArrayReader(response), charsetId, encoding);
+					OkPacket ok = PacketParser.U(new ByteArrayReader(response), serverCapabilities, encoding);
 					updateCount = ok.GetAffectedRows();
 				}
 				else if (marker == 0xFF)
 				{
-					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), charsetId, encoding);
+					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), serverCapabilities, encoding);
 					exception = new SerializationException("Statement", error.GetMessage());
 				}
 
@@ -170,7 +170,7 @@ namespace SshTransport
 				logger.Log(3, "SQL", sqlText);
 			}
 
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			if (packetLayer != null)
 			{
 				MemoryBinaryWriter buf = new MemoryBinaryWriter();
@@ -198,7 +198,7 @@ namespace SshTransport
 				}
 				else if (fieldCount == 0xFF)
 				{
-					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
+					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
 					throw new SerializationException("Statement", error.ToDisplayString());
 				}
 			}
@@ -213,7 +213,7 @@ namespace SshTransport
 
 			try
 			{
-				MySqlMessenger packetLayer = connection.GetConnectionSettings();
+				MySqlMessenger packetLayer = connection.GetMessenger();
 				if (packetLayer != null)
 				{
 					BinaryWriterBase buf = new MemoryBinaryWriter();

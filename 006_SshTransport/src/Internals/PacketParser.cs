@@ -68,7 +68,7 @@ namespace SshTransport
 		/// <summary>
 		/// Error packet: FF, code, '#' and SQLSTATE, message.
 		/// </summary>
-		public static ErrorPacket T(BinaryReaderBase reader, int charsetId, Encoding encoding)
+		public static ErrorPacket T(BinaryReaderBase reader, int capabilities, Encoding encoding)
 		{
 			reader.Skip(4);
 			int marker = reader.ReadByte();
@@ -97,13 +97,13 @@ namespace SshTransport
 			return error;
 		}
 
-		public static ErrorPacket ReadErrorPacket(BinaryReaderBase reader, int charsetId, Encoding encoding)
+		public static ErrorPacket ReadErrorPacket(BinaryReaderBase reader, int capabilities, Encoding encoding)
 		{
-			return T(reader, charsetId, encoding);
+			return T(reader, capabilities, encoding);
 		}
 
 		/// <summary>OK packet: 00, affected rows, last insert id, status flags, warnings, info.</summary>
-		public static OkPacket U(BinaryReaderBase reader, int charsetId, Encoding encoding)
+		public static OkPacket U(BinaryReaderBase reader, int capabilities, Encoding encoding)
 		{
 			reader.Skip(4);
 			reader.ReadByte();
