@@ -111,19 +111,19 @@ namespace SshTransport {
       serverCharacterSet = 0;
       logger = new SqlLogger();
       messenger = new MySqlMessenger(server.GetText(), port);
-      messenger.SetNamedSetting(connectionSetting);
+      messenger.SetConnectionName(connectionSetting);
 
       if (connection is IConnectionListener) {
         messenger.SetConnectionHandler((IConnectionListener)connection);
       }
 
       if (useProxy) {
-        messenger.SetKeepAlive(true);
-        messenger.SetClientOption(proxyServer);
-        messenger.SetIntegerOption(proxyPort);
-        messenger.SetNamedOption(proxyUser);
-        messenger.SetTextOption(proxyPassword);
-        messenger.SetSessionOption(proxyAuthScheme);
+        messenger.SetUseSsh(true);
+        messenger.SetSshHost(proxyServer);
+        messenger.SetSshPort(proxyPort);
+        messenger.SetSshUser(proxyUser);
+        messenger.SetSshPassword(proxyPassword);
+        messenger.SetSshFingerprint(proxyAuthScheme);
       }
 
       parameterCache = new ObjectList<TableParameters>();
@@ -248,13 +248,13 @@ namespace SshTransport {
 
       // Any colon in the host name is taken as an IPv6 literal.
       if (host != null && host.IndexOf(":") > -1) {
-        messenger.GetConnectionProperty("UseIPv6=true");
+        messenger.Config("UseIPv6=true");
       } else {
-        messenger.GetConnectionProperty("UseIPv6=false");
+        messenger.Config("UseIPv6=false");
       }
 
-      messenger.SetSettingText(server.GetText());
-      messenger.SetIntSetting(port);
+      messenger.SetHost(server.GetText());
+      messenger.SetPort(port);
 
       if (logger.IsLoggingEnabled()) {
         messenger.SetTracer(logger);
@@ -268,25 +268,25 @@ namespace SshTransport {
       // Setting a client certificate turns on TLS even when useSSL is false.
       if (secure || !SecurityHelpers.IsNullOrEmpty(sslClientCert)) {
         secure = true;
-        messenger.SetServerVersion("EXPLICIT");
+        messenger.SetSslStartMode("EXPLICIT");
 
         if (!SecurityHelpers.IsNullOrEmpty(sslClientCert)) {
-          messenger.Authenticate(sslClientCertType, sslClientCert, sslClientCertPassword, sslClientCertSubject);
+          messenger.SetSslClientCert(sslClientCertType, sslClientCert, sslClientCertPassword, sslClientCertSubject);
         }
 
-        messenger.SetLocale(sslServerCert);
+        messenger.SetSslServerCert(sslServerCert);
       } else {
-        messenger.SetServerVersion("NONE");
+        messenger.SetSslStartMode("NONE");
       }
 
       if (firewallHost.GetLength() > 0) {
-        messenger.SetSslMode(firewallHost.GetText());
-        messenger.SetBufferSize(firewallPort);
-        messenger.SetMaxPacket(firewallType);
+        messenger.SetFirewallHost(firewallHost.GetText());
+        messenger.SetFirewallPort(firewallPort);
+        messenger.SetFirewallType(firewallType);
 
         if (firewallUser.GetLength() > 0) {
-          messenger.SetCharset(firewallUser.GetText());
-          messenger.SetSqlMode(firewallPassword.GetText());
+          messenger.SetFirewallUser(firewallUser.GetText());
+          messenger.SetFirewallPassword(firewallPassword.GetText());
         }
       }
 
@@ -304,7 +304,7 @@ namespace SshTransport {
 
       if (useSsh) {
         if (!SecurityHelpers.IsNullOrEmpty(sshClientCert)) {
-          messenger.ConnectTo(sshClientCertType, sshClientCert, sshClientCertPassword, sshClientCertSubject);
+          messenger.SetSshClientCert(sshClientCertType, sshClientCert, sshClientCertPassword, sshClientCertSubject);
         }
       }
 
@@ -351,7 +351,7 @@ namespace SshTransport {
           logger.Log(0, "Error", MySqlError.GetExceptionMessage(ex));
         }
 
-        current.SetAutoCommit(false);
+        current.SetConnected(false);
         current.GetReceiver().ReleaseOwnerBuffers();
       }
 
@@ -447,7 +447,7 @@ namespace SshTransport {
     }
 
     private void OpenSocket() {
-      messenger.SetAutoCommit(true);
+      messenger.SetConnected(true);
       messenger.ReadResponse();
     }
 
@@ -506,7 +506,7 @@ namespace SshTransport {
           logger.Log(3, "Handshake", "SSL request packet is sending.");
           SendPacket(messenger, writer, sequence++, false);
           logger.Log(3, "Handshake", "Switching SSL mode.");
-          messenger.CloseConnection();
+          messenger.StartSsl();
           logger.Log(3, "Handshake", "SSL Mode ready.");
         }
 

@@ -41,7 +41,7 @@ namespace SshTransport
 			this.receiver.ReturnBuffer(packet);
 		}
 
-		public void SetKeepAlive(bool value)
+		public void SetUseSsh(bool value)
 		{
 			this.tunnelEnabled = value;
 			this.socket.SwitchToSsh(value);
@@ -53,37 +53,37 @@ namespace SshTransport
 			this.socket.SetListener(listener);
 		}
 
-		public void SetClientOption(string value)
+		public void SetSshHost(string value)
 		{
 			this.socket.SetAuthValue(value);
 		}
 
-		public void SetIntegerOption(int value)
+		public void SetSshPort(int value)
 		{
 			this.socket.SetIntOption(value);
 		}
 
-		public void SetNamedOption(string value)
+		public void SetSshUser(string value)
 		{
 			this.socket.SetStringOption(value);
 		}
 
-		public void SetTextOption(string value)
+		public void SetSshPassword(string value)
 		{
 			this.socket.SetHostName(value);
 		}
 
-		public void SetSessionOption(string value)
+		public void SetSshFingerprint(string value)
 		{
 			this.socket.SetUserName(value);
 		}
 
-		public void ConnectTo(int port, string host, string user, string credential)
+		public void SetSshClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureSshForward(port, host, user, credential);
+			this.socket.ConfigureSshForward(storeType, store, password, subject);
 		}
 
-		public void SetLocale(string value)
+		public void SetSslServerCert(string value)
 		{
 			this.socket.LoadCertificate(value);
 		}
@@ -220,22 +220,22 @@ namespace SshTransport
 			return this.currentResponse;
 		}
 
-		public string GetConnectionProperty(string name)
+		public string Config(string name)
 		{
 			return this.socket.GetStringOption(name);
 		}
 
-		public void SetNamedSetting(string value)
+		public void SetConnectionName(string value)
 		{
 			this.socket.SetLogPrefix(value);
 		}
 
-		public void SetSettingText(string value)
+		public void SetHost(string value)
 		{
 			this.socket.SetTarget(value);
 		}
 
-		public void SetIntSetting(int value)
+		public void SetPort(int value)
 		{
 			this.socket.SetPort(value);
 		}
@@ -246,42 +246,42 @@ namespace SshTransport
 			this.receiver.SetTimeout(value);
 		}
 
-		public void SetServerVersion(string value)
+		public void SetSslStartMode(string value)
 		{
 			this.socket.SetConfigValue(value);
 		}
 
-		public void SetSslMode(string value)
+		public void SetFirewallHost(string value)
 		{
 			this.socket.SetStringSetting(value);
 		}
 
-		public void SetBufferSize(int value)
+		public void SetFirewallPort(int value)
 		{
 			this.socket.SetIntSetting(value);
 		}
 
-		public void SetCharset(string value)
+		public void SetFirewallUser(string value)
 		{
 			this.socket.SetKeyValue(value);
 		}
 
-		public void SetSqlMode(string value)
+		public void SetFirewallPassword(string value)
 		{
 			this.socket.SetCommand(value);
 		}
 
-		public void SetMaxPacket(int value)
+		public void SetFirewallType(int value)
 		{
 			this.socket.SetIntValue(value);
 		}
 
-		public void Authenticate(int port, string host, string user, string credential)
+		public void SetSslClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureForward(port, host, user, credential);
+			this.socket.ConfigureForward(storeType, store, password, subject);
 		}
 
-		public void SetAutoCommit(bool value)
+		public void SetConnected(bool value)
 		{
 			bool flag = value;
 			if (flag)
@@ -304,7 +304,7 @@ namespace SshTransport
 			}
 		}
 
-		public void CloseConnection()
+		public void StartSsl()
 		{
 			this.socket.Close();
 		}
