@@ -23,12 +23,12 @@ namespace SshTransport
 		public MySqlMessenger(string host, int port)
 		{
 			this.socket = new SocketFacade(host, port);
-			this.socket.GetStringOption("ReduceMemoryAllocation=true");
+			this.socket.Config("ReduceMemoryAllocation=true");
 			this.socket.SetDataSink(this);
 			this.receiver = new PacketReceiver();
 			this.currentResponse = null;
 			this.pattern = "*";
-			this.socket.GetStringOption("SSLEnabledProtocols=192");
+			this.socket.Config("SSLEnabledProtocols=192");
 		}
 
 		public PacketReceiver GetReceiver()
@@ -55,37 +55,37 @@ namespace SshTransport
 
 		public void SetSshHost(string value)
 		{
-			this.socket.SetAuthValue(value);
+			this.socket.SetSshHost(value);
 		}
 
 		public void SetSshPort(int value)
 		{
-			this.socket.SetIntOption(value);
+			this.socket.SetSshPort(value);
 		}
 
 		public void SetSshUser(string value)
 		{
-			this.socket.SetStringOption(value);
+			this.socket.SetSshUser(value);
 		}
 
 		public void SetSshPassword(string value)
 		{
-			this.socket.SetHostName(value);
+			this.socket.SetSshPassword(value);
 		}
 
 		public void SetSshFingerprint(string value)
 		{
-			this.socket.SetUserName(value);
+			this.socket.SetSshFingerprint(value);
 		}
 
 		public void SetSshClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureSshForward(storeType, store, password, subject);
+			this.socket.SetSshClientCert(storeType, store, password, subject);
 		}
 
 		public void SetSslServerCert(string value)
 		{
-			this.socket.LoadCertificate(value);
+			this.socket.SetSslServerCert(value);
 		}
 
 		public void SetTracer(SqlLogger logger)
@@ -124,9 +124,9 @@ namespace SshTransport
 
 		public ResponsePackets ReadResponse()
 		{
-			// The deadline is the current time plus GetCount multiplied by 1000; the timeout fires
-			// only when GetCount is positive, so zero waits without limit.
-			long num = ArrayUtil.U() + 1000 * this.socket.GetCount();
+			// The deadline is the current time plus GetTimeout multiplied by 1000; the timeout fires
+			// only when GetTimeout is positive, so zero waits without limit.
+			long num = ArrayUtil.U() + 1000 * this.socket.GetTimeout();
 			bool flag;
 			while (!this.receiver.HasPendingPackets())
 			{
@@ -135,7 +135,7 @@ namespace SshTransport
 					throw LocalizedMessages.CreateException("Receiving", "The received data could not be parsed.", new object[0]);
 				}
 				long num2 = ArrayUtil.U();
-				if (num2 > num && this.socket.GetCount() > 0)
+				if (num2 > num && this.socket.GetTimeout() > 0)
 				{
 					// The socket is flushed before the timeout is thrown so no stale reply is read
 					// by the next request.
@@ -222,12 +222,12 @@ namespace SshTransport
 
 		public string Config(string name)
 		{
-			return this.socket.GetStringOption(name);
+			return this.socket.Config(name);
 		}
 
 		public void SetConnectionName(string value)
 		{
-			this.socket.SetLogPrefix(value);
+			this.socket.SetConnectionName(value);
 		}
 
 		public void SetHost(string value)
@@ -248,37 +248,37 @@ namespace SshTransport
 
 		public void SetSslStartMode(string value)
 		{
-			this.socket.SetConfigValue(value);
+			this.socket.SetSslStartMode(value);
 		}
 
 		public void SetFirewallHost(string value)
 		{
-			this.socket.SetStringSetting(value);
+			this.socket.SetFirewallHost(value);
 		}
 
 		public void SetFirewallPort(int value)
 		{
-			this.socket.SetIntSetting(value);
+			this.socket.SetFirewallPort(value);
 		}
 
 		public void SetFirewallUser(string value)
 		{
-			this.socket.SetKeyValue(value);
+			this.socket.SetFirewallUser(value);
 		}
 
 		public void SetFirewallPassword(string value)
 		{
-			this.socket.SetCommand(value);
+			this.socket.SetFirewallPassword(value);
 		}
 
 		public void SetFirewallType(int value)
 		{
-			this.socket.SetIntValue(value);
+			this.socket.SetFirewallType(value);
 		}
 
 		public void SetSslClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureForward(storeType, store, password, subject);
+			this.socket.SetSslClientCert(storeType, store, password, subject);
 		}
 
 		public void SetConnected(bool value)
@@ -286,7 +286,7 @@ namespace SshTransport
 			bool flag = value;
 			if (flag)
 			{
-				this.socket.SetEnabledFlag(value);
+				this.socket.SetConnected(value);
 				flag = this.tunnelEnabled;
 				if (flag)
 				{
@@ -300,18 +300,18 @@ namespace SshTransport
 				{
 					this.socket.Flush();
 				}
-				this.socket.SetEnabledFlag(value);
+				this.socket.SetConnected(value);
 			}
 		}
 
 		public void StartSsl()
 		{
-			this.socket.Close();
+			this.socket.StartSsl();
 		}
 
 		public int GetSendTimeout()
 		{
-			return this.socket.GetCount();
+			return this.socket.GetTimeout();
 		}
 
 		public void WriteBytes(byte[] data)
@@ -321,7 +321,7 @@ namespace SshTransport
 
 		public int GetSentLength()
 		{
-			return this.socket.GetStatus();
+			return this.socket.GetSentLength();
 		}
 
 		/// <summary>

@@ -22,28 +22,28 @@ namespace SshTransport {
                 connection.SetPort(port);
             }
         }
-        public void SetAuthValue(String value) { if (connection is SshChannel) (( SshChannel)connection).SetAuthValue(value); }
-        public void SetIntOption(int value) { if (connection is SshChannel) (( SshChannel)connection).SetIntOption(value); }
-        public void SetStringOption(String value) { if (connection is SshChannel) (( SshChannel)connection).SetStringOption(value); }
-        public void SetHostName(String value) { if (connection is SshChannel) (( SshChannel)connection).SetHostNameOption(value); }
-        public void SetUserName(String value) { if (connection is SshChannel) (( SshChannel)connection).SetAllowedHost(value); }
-        public String GetStringOption(String property) {
-            return connection.GetStringOption(property);
+        public void SetSshHost(String value) { if (connection is SshChannel) (( SshChannel)connection).SetSshHost(value); }
+        public void SetSshPort(int value) { if (connection is SshChannel) (( SshChannel)connection).SetSshPort(value); }
+        public void SetSshUser(String value) { if (connection is SshChannel) (( SshChannel)connection).SetSshUser(value); }
+        public void SetSshPassword(String value) { if (connection is SshChannel) (( SshChannel)connection).SetSshPassword(value); }
+        public void SetSshFingerprint(String value) { if (connection is SshChannel) (( SshChannel)connection).SetSshFingerprint(value); }
+        public String Config(String property) {
+            return connection.Config(property);
         }
         public void SetTimeoutMs(int timeout) {
             connection.SetTimeoutMs(timeout);
         }
-        public void ConfigureForward(int optionCode, String optionTag, String optionType, String optionValue) {
-            connection.ConfigureForward(optionCode, optionTag, optionType, optionValue);
+        public void SetSslClientCert(int storeType, String store, String password, String subject) {
+            connection.SetSslClientCert(storeType, store, password, subject);
         }
-        public void ConfigureSshForward(int argumentCode, String argumentTag, String argumentType, String argumentValue) { if (connection is SshChannel) (( SshChannel)connection).ConfigureSshForward(argumentCode, argumentTag, argumentType, argumentValue); }
-        public void LoadCertificate(String trustedCertsFile) {
+        public void SetSshClientCert(int storeType, String store, String password, String subject) { if (connection is SshChannel) (( SshChannel)connection).SetSshClientCert(storeType, store, password, subject); }
+        public void SetSslServerCert(String trustedCertsFile) {
             connection.LoadServerCertificate(trustedCertsFile);
         }
         public void SetLogger(ILogger argument) {
             connection.SetLogger(argument);
         }
-        public void SetLogPrefix(String argument) {
+        public void SetConnectionName(String argument) {
             connection.SetConnectionName(argument);
         }
         public void SetDataSink(IDataSink argument) {
@@ -52,35 +52,35 @@ namespace SshTransport {
         public void Send(byte[] data) {
             connection.Send(data);
         }
-        public void SetConfigValue(String settingFile) {
-            connection.SetConfigValue(settingFile);
+        public void SetSslStartMode(String mode) {
+            connection.SetSslStartMode(mode);
         }
-        public void SetStringSetting(String userName) {
-            connection.SetStringSetting(userName);
+        public void SetFirewallHost(String firewallHost) {
+            connection.SetFirewallHost(firewallHost);
         }
-        public void SetIntSetting(int timeout) {
-            connection.SetIntSetting(timeout);
+        public void SetFirewallPort(int firewallPort) {
+            connection.SetFirewallPort(firewallPort);
         }
-        public void SetKeyValue(String config) {
-            connection.SetKeyValue(config);
+        public void SetFirewallUser(String firewallUser) {
+            connection.SetFirewallUser(firewallUser);
         }
-        public void SetCommand(String interruptibley) {
-            connection.SetCommand(interruptibley);
+        public void SetFirewallPassword(String firewallPassword) {
+            connection.SetFirewallPassword(firewallPassword);
         }
-        public void SetIntValue(int sessionLifetime) {
-            connection.SetIntValue(sessionLifetime);
+        public void SetFirewallType(int firewallType) {
+            connection.SetFirewallType(firewallType);
         }
         public bool IsConnected() {
             return connection.IsConnected();
         }
-        public void SetEnabledFlag(bool interruptible) {
-            connection.SetEnabledFlag(interruptible);
+        public void SetConnected(bool connect) {
+            connection.SetConnected(connect);
         }
         public void Flush() {
             connection.Flush();
         }
-        public int GetCount() {
-            return connection.GetCount();
+        public int GetTimeout() {
+            return connection.GetTimeout();
         }
         public void SetTarget(String host) {
             connection.SetTarget(host);
@@ -88,11 +88,11 @@ namespace SshTransport {
         public void SetPort(int port) {
             connection.SetPort(port);
         }
-        public void Close() {
-            connection.Disconnect();
+        public void StartSsl() {
+            connection.StartSsl();
         }
-        public int GetStatus() {
-            return connection.GetStatus();
+        public int GetSentLength() {
+            return connection.GetSentLength();
         }
         public void Reset() {
             connection.Initialize();
@@ -141,7 +141,7 @@ namespace SshTransport {
         public void SetListener(IConnectionListener dataReceiver) {
             listener = dataReceiver;
         }
-        public String GetStringOption(String property) {
+        public String Config(String property) {
             return engine.A(property);
         }
         public void SetEnabled(bool value) {
@@ -150,8 +150,8 @@ namespace SshTransport {
         public void SetTimeoutMs(int timeout) {
             engine.S(timeout);
         }
-        public void ConfigureForward(int optionCode, String optionTag, String optionType, String optionValue) {
-            engine.p(optionCode, optionTag, optionType, optionValue);
+        public void SetSslClientCert(int storeType, String store, String password, String subject) {
+            engine.p(storeType, store, password, subject);
         }
         public void LoadServerCertificate(String trustedCertsFile) {
             serverCertificate = trustedCertsFile;
@@ -199,34 +199,34 @@ namespace SshTransport {
                 logger.Log(LogLevel.Verbose, logPrefix, "Send End.");
             }
         }
-        public void SetConfigValue(String settingFile) {
-  	    	engine.w(settingFile);
+        public void SetSslStartMode(String mode) {
+  	    	engine.w(mode);
         }
-        public void SetStringSetting(String userName) {
-        	engine.j(userName);
+        public void SetFirewallHost(String firewallHost) {
+        	engine.j(firewallHost);
         }
-        public void SetIntSetting(int timeout) {
-		    engine.i(timeout);
+        public void SetFirewallPort(int firewallPort) {
+		    engine.i(firewallPort);
         }
-        public void SetKeyValue(String config) {
-        	engine.U(config);
+        public void SetFirewallUser(String firewallUser) {
+        	engine.U(firewallUser);
         }
-        public void SetCommand(String interruptibley) {
-            engine.c(interruptibley);
+        public void SetFirewallPassword(String firewallPassword) {
+            engine.c(firewallPassword);
         }
-        public void SetIntValue(int sessionLifetime) {
-    	    engine.H(sessionLifetime);
+        public void SetFirewallType(int firewallType) {
+    	    engine.H(firewallType);
         }
         public bool IsConnected() {
 		    return engine.w();
         }
-        public void SetEnabledFlag(bool interruptible) {
-    	    engine.P(interruptible);
+        public void SetConnected(bool connect) {
+    	    engine.P(connect);
         }
         public void Flush() {
         	engine.M();
         }
-        public int GetCount() {
+        public int GetTimeout() {
       	    return engine.a();
         }
         public void Poll() {
@@ -241,11 +241,11 @@ namespace SshTransport {
         public void SetPort(int port) {
 	        engine.O(port);
         }
-        public void Disconnect() {
+        public void StartSsl() {
 	        engine.x();
         }
         public void Initialize() {}
-        public int GetStatus() {
+        public int GetSentLength() {
             return engine.B();
         }
         public void Release() {
@@ -359,15 +359,15 @@ namespace SshTransport {
         private String logPrefix;
         private String host;
         private int port;
-        private String allowedHost;
+        private String allowedFingerprint;
         public SshChannel() {
             engine = new SshEngine(this);
         }
-        public void SetAuthValue(String value) { engine.l(value); }
-        public void SetIntOption(int value) { engine.i(value); }
-        public void SetStringOption(String value) { engine.z(value); }
-        public void SetHostNameOption(String value) { engine.K(value); }
-        public void SetAllowedHost(String value) { this.allowedHost = value; }
+        public void SetSshHost(String value) { engine.l(value); }
+        public void SetSshPort(int value) { engine.i(value); }
+        public void SetSshUser(String value) { engine.z(value); }
+        public void SetSshPassword(String value) { engine.K(value); }
+        public void SetSshFingerprint(String value) { this.allowedFingerprint = value; }
 
         public void Send(byte[] data) {
             if (this.logger!= null) {
@@ -378,36 +378,36 @@ namespace SshTransport {
             this.engine.O(this.channel,data);
         }
 
-        public void SetConfigValue(String settingFile) {
+        public void SetSslStartMode(String mode) {
             // NA
         }
 
-        public void SetStringSetting(String userName) {
-        	this.engine.X(userName);
+        public void SetFirewallHost(String firewallHost) {
+        	this.engine.X(firewallHost);
         }
 
-        public void SetIntSetting(int timeout) {
-		    this.engine.n(timeout);
+        public void SetFirewallPort(int firewallPort) {
+		    this.engine.n(firewallPort);
         }
 
-        public void SetKeyValue(String config) {
-        	this.engine.E(config);
+        public void SetFirewallUser(String firewallUser) {
+        	this.engine.E(firewallUser);
         }
 
-        public void SetCommand(String interruptibley) {
-            this.engine.D(interruptibley);
+        public void SetFirewallPassword(String firewallPassword) {
+            this.engine.D(firewallPassword);
         }
 
-        public void SetIntValue(int sessionLifetime) {
-    	    this.engine.c(sessionLifetime);
+        public void SetFirewallType(int firewallType) {
+    	    this.engine.c(firewallType);
         }
 
         public bool IsConnected() {
 		    return this.engine.m();
         }
 
-        public void SetEnabledFlag(bool interruptible) {
-    	    this.engine.w(interruptible);
+        public void SetConnected(bool connect) {
+    	    this.engine.w(connect);
         }
 
         public void SetDataHandler(IDataHandler sink) {
@@ -424,7 +424,7 @@ namespace SshTransport {
             this.engine.i();
         }
 
-        public int GetCount() {
+        public int GetTimeout() {
             return this.engine.n();
         }
 
@@ -444,7 +444,7 @@ namespace SshTransport {
 	        this.port = port;
         }
 
-        public void Disconnect() {
+        public void StartSsl() {
 	        // NA
         }
 
@@ -458,7 +458,7 @@ namespace SshTransport {
             OpenChannel();
         }
 
-        public int GetStatus() {
+        public int GetSentLength() {
             int status = 0;
             return status;
         }
@@ -476,7 +476,7 @@ namespace SshTransport {
 	        this.engine.E(this.channel,bytes,pos,length);
         }
 
-        public String GetStringOption(String property) {
+        public String Config(String property) {
             return engine.MX(property);
         }
 
@@ -488,12 +488,12 @@ namespace SshTransport {
             this.engine.Mw(timeout);
         }
 
-        public void ConfigureForward(int optionCode, String optionTag, String optionType, String optionValue) {
+        public void SetSslClientCert(int storeType, String store, String password, String subject) {
             // NA
         }
 
-        public void ConfigureSshForward(int argumentCode, String argumentTag, String argumentType, String argumentValue) {
-            this.engine.P(argumentCode, argumentTag, argumentType, argumentValue);
+        public void SetSshClientCert(int storeType, String store, String password, String subject) {
+            this.engine.P(storeType, store, password, subject);
         }
 
         public void LoadServerCertificate(String trustedCertsFile) {
@@ -617,9 +617,9 @@ namespace SshTransport {
             // NA
         }
 
-        public void ValidateHostKey(byte[] key, String hostName, String keyType, String fingerprint, String remoteAddress, String remoteIP, bool[] accept) {
-            if(this.allowedHost != null && this.allowedHost.Length > 0) {
-                if(!SecurityHelpers.np(this.allowedHost,hostName)) {
+        public void ValidateHostKey(byte[] key, String fingerprint, String keyAlgorithm, String certSubject, String certIssuer, String status, bool[] accept) {
+            if(this.allowedFingerprint != null && this.allowedFingerprint.Length > 0) {
+                if(!SecurityHelpers.np(this.allowedFingerprint,fingerprint)) {
                     accept[0] = false;
                     return;
                 }

@@ -34,19 +34,19 @@ namespace MySQL.Tests
             // Offering only these, the client gets hmac-sha2-512 (512-bit MAC keys and MACs) and checks
             // the server's Ed25519 signature of the key exchange.
             SshChannel channel = new SshChannel();
-            channel.SetAuthValue(MariaDbTests.Host);
-            channel.SetIntOption(MariaDbTests.SshPort);
-            channel.SetStringOption(MariaDbTests.SshUser);
-            channel.SetHostNameOption(MariaDbTests.SshPassword);
-            channel.GetStringOption("SSHMacAlgorithms=hmac-sha2-512");
-            channel.GetStringOption("SSHPublicKeyAlgorithms=ssh-ed25519");
+            channel.SetSshHost(MariaDbTests.Host);
+            channel.SetSshPort(MariaDbTests.SshPort);
+            channel.SetSshUser(MariaDbTests.SshUser);
+            channel.SetSshPassword(MariaDbTests.SshPassword);
+            channel.Config("SSHMacAlgorithms=hmac-sha2-512");
+            channel.Config("SSHPublicKeyAlgorithms=ssh-ed25519");
             channel.SetTarget(MariaDbTests.Host);
             channel.SetPort(MariaDbTests.Port);
             Sink sink = new Sink();
             channel.SetDataSink(sink);
             try
             {
-                channel.SetEnabledFlag(true);
+                channel.SetConnected(true);
                 ((IConnection)channel).Initialize();
                 lock (sink.Received)
                 {
@@ -59,7 +59,7 @@ namespace MySQL.Tests
             finally
             {
                 channel.Flush();
-                channel.SetEnabledFlag(false);
+                channel.SetConnected(false);
             }
         }
 
@@ -69,20 +69,20 @@ namespace MySQL.Tests
             // ECDH on P-384, AES-GCM packets and zlib@openssh.com (compressed from sign-in on): a
             // 100,000-byte handshake answer crosses the tunnel and the server's error packet comes back.
             SshChannel channel = new SshChannel();
-            channel.SetAuthValue(MariaDbTests.Host);
-            channel.SetIntOption(MariaDbTests.SshPort);
-            channel.SetStringOption(MariaDbTests.SshUser);
-            channel.SetHostNameOption(MariaDbTests.SshPassword);
-            channel.GetStringOption("SSHKeyExchangeAlgorithms=ecdh-sha2-nistp384");
-            channel.GetStringOption("SSHEncryptionAlgorithms=aes256-gcm@openssh.com");
-            channel.GetStringOption("SSHCompressionAlgorithms=zlib@openssh.com");
+            channel.SetSshHost(MariaDbTests.Host);
+            channel.SetSshPort(MariaDbTests.SshPort);
+            channel.SetSshUser(MariaDbTests.SshUser);
+            channel.SetSshPassword(MariaDbTests.SshPassword);
+            channel.Config("SSHKeyExchangeAlgorithms=ecdh-sha2-nistp384");
+            channel.Config("SSHEncryptionAlgorithms=aes256-gcm@openssh.com");
+            channel.Config("SSHCompressionAlgorithms=zlib@openssh.com");
             channel.SetTarget(MariaDbTests.Host);
             channel.SetPort(MariaDbTests.Port);
             Sink sink = new Sink();
             channel.SetDataSink(sink);
             try
             {
-                channel.SetEnabledFlag(true);
+                channel.SetConnected(true);
                 ((IConnection)channel).Initialize();
                 int greeting;
                 lock (sink.Received)
@@ -109,7 +109,7 @@ namespace MySQL.Tests
             finally
             {
                 channel.Flush();
-                channel.SetEnabledFlag(false);
+                channel.SetConnected(false);
             }
         }
     }

@@ -16,26 +16,26 @@ namespace SshTransport
 	{
 		void SetTarget(string host);
 		void SetPort(int port);
-		string GetStringOption(string property);
+		string Config(string property);
 		void SetTimeoutMs(int timeout);
-		void ConfigureForward(int optionCode, string optionTag, string optionType, string optionValue);
+		void SetSslClientCert(int storeType, string store, string password, string subject);
 		void LoadServerCertificate(string trustedCertsFile);
 		void SetLogger(ILogger log);
 		void SetConnectionName(string value);
 		void SetDataSink(IDataSink sink);
 		void Send(byte[] data);
-		void SetConfigValue(string settingFile);
-		void SetStringSetting(string userName);
-		void SetIntSetting(int timeout);
-		void SetKeyValue(string config);
-		void SetCommand(string interruptibley);
-		void SetIntValue(int sessionLifetime);
+		void SetSslStartMode(string mode);
+		void SetFirewallHost(string firewallHost);
+		void SetFirewallPort(int firewallPort);
+		void SetFirewallUser(string firewallUser);
+		void SetFirewallPassword(string firewallPassword);
+		void SetFirewallType(int firewallType);
 		bool IsConnected();
-		void SetEnabledFlag(bool interruptible);
+		void SetConnected(bool connect);
 		void Flush();
-		int GetCount();
-		void Disconnect();
-		int GetStatus();
+		int GetTimeout();
+		void StartSsl();
+		int GetSentLength();
 		void Initialize();
 	}
 
