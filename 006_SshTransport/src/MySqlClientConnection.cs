@@ -48,7 +48,7 @@ namespace SshTransport {
     private IValueConverter converter;
     private static object   syncRoot = new object();
 
-    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme) {
+    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint) {
       string                connectionSetting = "0";
 
       connection = dataConnection;
@@ -69,15 +69,15 @@ namespace SshTransport {
         converter.SetCulture(((DataConnectionHandle)connection).GetContext().GetName());
       }
 
-      Initialize(serverName, serverPort, databaseName, userName, userPassword, useProxy, proxyServer, proxyPort, proxyUser, proxyPassword, proxyAuthScheme, connectionSetting);
+      Initialize(serverName, serverPort, databaseName, userName, userPassword, useSshTunnel, sshServer, sshPort, sshUser, sshPassword, sshFingerprint, connectionSetting);
     }
 
-    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme, bool legacy) :
-        this(dataConnection, serverName, serverPort, databaseName, userName, userPassword, useProxy, proxyServer, proxyPort, proxyUser, proxyPassword, proxyAuthScheme) {
+    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint, bool legacy) :
+        this(dataConnection, serverName, serverPort, databaseName, userName, userPassword, useSshTunnel, sshServer, sshPort, sshUser, sshPassword, sshFingerprint) {
       legacyMode = legacy;
     }
 
-    public void Initialize(string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme, string connectionSetting) {
+    public void Initialize(string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint, string connectionSetting) {
       server.SetText(serverName);
       port = serverPort;
       database.SetText(databaseName);
@@ -117,13 +117,13 @@ namespace SshTransport {
         messenger.SetConnectionHandler((IConnectionListener)connection);
       }
 
-      if (useProxy) {
+      if (useSshTunnel) {
         messenger.SetUseSsh(true);
-        messenger.SetSshHost(proxyServer);
-        messenger.SetSshPort(proxyPort);
-        messenger.SetSshUser(proxyUser);
-        messenger.SetSshPassword(proxyPassword);
-        messenger.SetSshFingerprint(proxyAuthScheme);
+        messenger.SetSshHost(sshServer);
+        messenger.SetSshPort(sshPort);
+        messenger.SetSshUser(sshUser);
+        messenger.SetSshPassword(sshPassword);
+        messenger.SetSshFingerprint(sshFingerprint);
       }
 
       parameterCache = new ObjectList<TableParameters>();
