@@ -625,8 +625,8 @@ namespace SshTransport {
 				acceptedHolder[0]=acceptAnyServerCert;
 				bool[] accepted=acceptedHolder;
 				if(knownHostKey!=(null)) {
-					PublicKeyMaterial knownKey=knownHostKey.rD();
-					PublicKeyMaterial receivedKey=serverHostKey.rD();
+					PublicKeyMaterial knownKey=knownHostKey.GetPublicKey();
+					PublicKeyMaterial receivedKey=serverHostKey.GetPublicKey();
 					if(knownKey!=null&&receivedKey!=null) {
 						accepted[0]=knownKey.Equals(receivedKey);
 					}
@@ -654,8 +654,8 @@ namespace SshTransport {
 			}
 			else {
 				Log("Verifying that server's host key matches original.");
-				PublicKeyMaterial currentKey=hostKey.rD();
-				PublicKeyMaterial originalKey=serverHostKey.rD();
+				PublicKeyMaterial currentKey=hostKey.GetPublicKey();
+				PublicKeyMaterial originalKey=serverHostKey.GetPublicKey();
 				bool matches=false;
 				if(currentKey!=null&&originalKey!=null) {
 					matches=currentKey.Equals(originalKey);

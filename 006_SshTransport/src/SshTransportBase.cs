@@ -527,7 +527,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetCertificate(HostKey value)
 		{
-			bool valid = value == null || value.rU();
+			bool valid = value == null || value.HasPrivateKey();
 			if (!valid)
 			{
 				throw new SshException(223, "SSHCert must have a private key.");
@@ -1374,14 +1374,14 @@ namespace SshTransport
 			System.Security.Cryptography.DSAParameters dsaParameters;
 			DsaParameters dsaDomain;
 			Object result;
-			if (key.rY() == 1)
+			if (key.GetKeyType() == 1)
 			{
 				rsaPrivate = null;
 				if (!publicOnly)
 				{
-					rsaPrivate = (RsaKeyMaterial) (Object) key.rT();
+					rsaPrivate = (RsaKeyMaterial) (Object) key.GetPrivateKey();
 				}
-				rsaPublic = (RsaPublicKeyMaterial) (Object) key.rD();
+				rsaPublic = (RsaPublicKeyMaterial) (Object) key.GetPublicKey();
 				if (rsaPrivate == null && rsaPublic == null)
 				{
 					result = null;
@@ -1412,14 +1412,14 @@ namespace SshTransport
 					result = rsaParameters;
 				}
 			}
-			else if (key.rY() == 3)
+			else if (key.GetKeyType() == 3)
 			{
 				ecPrivate = null;
 				if (!publicOnly)
 				{
-					ecPrivate = (EcKeyMaterial) (Object) key.rT();
+					ecPrivate = (EcKeyMaterial) (Object) key.GetPrivateKey();
 				}
-				ecPublic = (EcPublicKeyMaterial) (Object) key.rD();
+				ecPublic = (EcPublicKeyMaterial) (Object) key.GetPublicKey();
 				if (ecPrivate == null && ecPublic == null)
 				{
 					result = null;
@@ -1429,14 +1429,14 @@ namespace SshTransport
 					result = KeyBuilder.f(ecPrivate, ecPublic);
 				}
 			}
-			else if (key.rY() == 4)
+			else if (key.GetKeyType() == 4)
 			{
 				edPrivate = null;
 				if (!publicOnly)
 				{
-					edPrivate = (EdKeyMaterial) (Object) key.rT();
+					edPrivate = (EdKeyMaterial) (Object) key.GetPrivateKey();
 				}
-				edPublic = (EdPublicKeyMaterial) (Object) key.rD();
+				edPublic = (EdPublicKeyMaterial) (Object) key.GetPublicKey();
 				if (edPrivate == null && edPublic == null)
 				{
 					result = null;
@@ -1451,9 +1451,9 @@ namespace SshTransport
 				dsaPrivate = null;
 				if (!publicOnly)
 				{
-					dsaPrivate = (DsaKeyMaterial) (Object) key.rT();
+					dsaPrivate = (DsaKeyMaterial) (Object) key.GetPrivateKey();
 				}
-				dsaPublic = (DsaPublicKeyMaterial) (Object) key.rD();
+				dsaPublic = (DsaPublicKeyMaterial) (Object) key.GetPublicKey();
 				if (dsaPrivate == null && dsaPublic == null)
 				{
 					result = null;
@@ -2743,14 +2743,14 @@ namespace SshTransport
 		protected internal int GetHostKeyType()
 		{
 			int retVal;
-			bool hasKey = certificate != null && certificate.rU();
+			bool hasKey = certificate != null && certificate.HasPrivateKey();
 			if (!hasKey)
 			{
 				retVal = 0;
 			}
 			else
 			{
-				retVal = certificate.rY();
+				retVal = certificate.GetKeyType();
 			}
 			return retVal;
 		}

@@ -132,7 +132,7 @@ namespace SshTransport
 			{
 				return CurveHelper.Sign((EcdsaKey)keyParameters, data);
 			}
-			// A host key read from a blob has no private part (HostKey.rT), and Ed25519 store keys are not read.
+			// A host key read from a blob has no private part (HostKey.GetPrivateKey), and Ed25519 store keys are not read.
 			throw new KeyOperationException("The key has no private part.");
 		}
 	}

@@ -303,9 +303,9 @@ namespace SshTransport
 	/// <summary>
 	/// A key or certificate of the SSH layer: a public key blob (store type 10, the server's host
 	/// key), an X.509 certificate (the x509v3 host keys) or the client's key from a key store
-	/// (SSHClientCert). rY gives the key type (1 RSA, 2 DSA, 3 ECDSA, 4 Ed25519), rD the public key,
-	/// rT the private key (a store's key only), rU whether there is one, f the fingerprint, z and
-	/// rr the subject and issuer.
+	/// (SSHClientCert). GetKeyType gives the key type (1 RSA, 2 DSA, 3 ECDSA, 4 Ed25519),
+	/// GetPublicKey the public key, GetPrivateKey the private key (a store's key only),
+	/// HasPrivateKey whether there is one, f the fingerprint, z and rr the subject and issuer.
 	/// </summary>
 	internal class HostKey
 	{
@@ -452,10 +452,10 @@ namespace SshTransport
 			return key;
 		}
 
-		public int rY() { return keyType; }
-		public PublicKeyMaterial rD() { return publicKey; }
-		public object rT() { return PrivateMaterial(); }
-		public bool rU() { return privateKey != null; }
+		public int GetKeyType() { return keyType; }
+		public PublicKeyMaterial GetPublicKey() { return publicKey; }
+		public object GetPrivateKey() { return PrivateMaterial(); }
+		public bool HasPrivateKey() { return privateKey != null; }
 		public bool re() { return encoded == null; }
 		public IntPtr rK() { return IntPtr.Zero; }
 		public string z() { return subject; }
