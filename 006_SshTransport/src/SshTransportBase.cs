@@ -1087,7 +1087,7 @@ namespace SshTransport
 						packet.O(5, payloadLength - 5, output, 5);
 					}
 					CryptoUtil.U(output, totalLength - paddingLength - 16, paddingLength);
-					((PacketCipher) (Object) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
+					((PacketCipher) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
 				}
 				else
 				{
@@ -1161,9 +1161,9 @@ namespace SshTransport
 				catch (Exception sendError)
 				{
 					error = sendError;
-					if (((Object) error is SshException) && (((SshException) (Object) error).G() == 135))
+					if ((error is SshException) && (((SshException) error).G() == 135))
 					{
-						blockedError = (SshException) (Object) error;
+						blockedError = (SshException) error;
 					}
 					else
 					{
@@ -1379,9 +1379,9 @@ namespace SshTransport
 				rsaPrivate = null;
 				if (!publicOnly)
 				{
-					rsaPrivate = (RsaKeyMaterial) (Object) key.GetPrivateKey();
+					rsaPrivate = (RsaKeyMaterial) key.GetPrivateKey();
 				}
-				rsaPublic = (RsaPublicKeyMaterial) (Object) key.GetPublicKey();
+				rsaPublic = (RsaPublicKeyMaterial) key.GetPublicKey();
 				if (rsaPrivate == null && rsaPublic == null)
 				{
 					result = null;
@@ -1398,9 +1398,9 @@ namespace SshTransport
 					{
 						rsaParameters.Modulus = ToUnsignedBytes(rsaPrivate.xu());
 						rsaParameters.D = ToUnsignedBytes(rsaPrivate.xp());
-						if ((Object) rsaPrivate is RsaPrivateKeyMaterial)
+						if (rsaPrivate is RsaPrivateKeyMaterial)
 						{
-							rsaFull = (RsaPrivateKeyMaterial) (Object) rsaPrivate;
+							rsaFull = (RsaPrivateKeyMaterial) rsaPrivate;
 							rsaParameters.Exponent = ToUnsignedBytes(rsaFull.xh());
 							rsaParameters.P = ToUnsignedBytes(rsaFull.xL());
 							rsaParameters.Q = ToUnsignedBytes(rsaFull.xe());
@@ -1417,9 +1417,9 @@ namespace SshTransport
 				ecPrivate = null;
 				if (!publicOnly)
 				{
-					ecPrivate = (EcKeyMaterial) (Object) key.GetPrivateKey();
+					ecPrivate = (EcKeyMaterial) key.GetPrivateKey();
 				}
-				ecPublic = (EcPublicKeyMaterial) (Object) key.GetPublicKey();
+				ecPublic = (EcPublicKeyMaterial) key.GetPublicKey();
 				if (ecPrivate == null && ecPublic == null)
 				{
 					result = null;
@@ -1434,9 +1434,9 @@ namespace SshTransport
 				edPrivate = null;
 				if (!publicOnly)
 				{
-					edPrivate = (EdKeyMaterial) (Object) key.GetPrivateKey();
+					edPrivate = (EdKeyMaterial) key.GetPrivateKey();
 				}
-				edPublic = (EdPublicKeyMaterial) (Object) key.GetPublicKey();
+				edPublic = (EdPublicKeyMaterial) key.GetPublicKey();
 				if (edPrivate == null && edPublic == null)
 				{
 					result = null;
@@ -1451,9 +1451,9 @@ namespace SshTransport
 				dsaPrivate = null;
 				if (!publicOnly)
 				{
-					dsaPrivate = (DsaKeyMaterial) (Object) key.GetPrivateKey();
+					dsaPrivate = (DsaKeyMaterial) key.GetPrivateKey();
 				}
-				dsaPublic = (DsaPublicKeyMaterial) (Object) key.GetPublicKey();
+				dsaPublic = (DsaPublicKeyMaterial) key.GetPublicKey();
 				if (dsaPrivate == null && dsaPublic == null)
 				{
 					result = null;
@@ -2431,7 +2431,7 @@ namespace SshTransport
 						}
 					}
 					outgoingMac = null;
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2522,7 +2522,7 @@ namespace SshTransport
 				if (cipherName.EndsWith("-ctr"))
 				{
 					cipherName = ByteUtil.D(cipherName, 0, cipherName.Length - 4);
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2543,7 +2543,7 @@ namespace SshTransport
 				}
 				else
 				{
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2639,7 +2639,7 @@ namespace SshTransport
 						}
 					}
 					incomingMac = null;
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -3555,7 +3555,7 @@ namespace SshTransport
 			int decryptable;
 			if (this.IsIncomingAead())
 			{
-				inDecrypted += ((PacketCipher) (Object) incomingCipher).ProcessPacket(IncomingNonce, inBuffer, inDecrypted, inRead - inDecrypted, inBuffer, inDecrypted);
+				inDecrypted += ((PacketCipher) incomingCipher).ProcessPacket(IncomingNonce, inBuffer, inDecrypted, inRead - inDecrypted, inBuffer, inDecrypted);
 			}
 			else if (incomingCipher != null)
 			{
@@ -3628,7 +3628,7 @@ namespace SshTransport
 						// get the packet length
 						if (this.IsIncomingAead())
 						{
-							inPacketLength = ((PacketCipher) (Object) incomingCipher).GetPacketLength();
+							inPacketLength = ((PacketCipher) incomingCipher).GetPacketLength();
 						}
 						else
 						{
@@ -3787,7 +3787,7 @@ namespace SshTransport
 			}
 			catch (Exception error)
 			{
-				this.j((error is SshException) ? (SshException) (Object) error : new SshException(error));
+				this.j((error is SshException) ? (SshException) error : new SshException(error));
 			}
 		}
 
@@ -3796,7 +3796,7 @@ namespace SshTransport
 		/// </summary>
 		private bool IsOutgoingAead()
 		{
-			bool retVal = (Object) outgoingCipher is PacketCipher;
+			bool retVal = outgoingCipher is PacketCipher;
 			return retVal;
 		}
 
@@ -3805,7 +3805,7 @@ namespace SshTransport
 		/// </summary>
 		private bool IsIncomingAead()
 		{
-			bool retVal = (Object) incomingCipher is PacketCipher;
+			bool retVal = incomingCipher is PacketCipher;
 			return retVal;
 		}
 
