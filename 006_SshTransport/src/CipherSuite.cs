@@ -650,12 +650,12 @@ namespace SshTransport
         }
         public System.Boolean IsStreamCipher()
         {
-            System.Boolean d = (object)cipher is StreamCipher;
+            System.Boolean d = cipher is StreamCipher;
             return d;
         }
         public System.Boolean IsAead()
         {
-            System.Boolean d = (object)cipher is AeadCipher;
+            System.Boolean d = cipher is AeadCipher;
             return d;
         }
         public System.Security.Cryptography.ICryptoTransform GetEncryptor()
@@ -770,12 +770,12 @@ namespace SshTransport
             ab = r == null || !(r.Length > 0);
             if (!ab)
             {
-                v = (AeadCipher.AeadDecryptor)(object)GetDecryptor();
+                v = (AeadCipher.AeadDecryptor)GetDecryptor();
                 v.U(d, m, r);
             }
             else
             {
-                aa = (AeadCipher.AeadEncryptor)(object)GetEncryptor();
+                aa = (AeadCipher.AeadEncryptor)GetEncryptor();
                 aa.U(d, m, 128);
             }
 
@@ -790,7 +790,7 @@ namespace SshTransport
             if (!ac)
             {
                 aa = m.TransformFinalBlock(CryptoConstants.byt, 0, 0);
-                r = TlsRecordCrypto.T(r, aa, ((AeadCipher.AeadEncryptor)(object)m).hI());
+                r = TlsRecordCrypto.T(r, aa, ((AeadCipher.AeadEncryptor)m).hI());
             }
 
             ab = r;

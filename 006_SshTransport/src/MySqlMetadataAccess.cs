@@ -1327,7 +1327,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = keyType == 3;
 			if (check)
 			{
-				check = ((ColumnFilter)(object)columns).m(index);
+				check = ((ColumnFilter)columns).m(index);
 				if (!check)
 				{
 					continue;

@@ -17,7 +17,7 @@ namespace SshTransport
 
 	public static IDataAccess CreateDataAccess(IDataConnection c, DataAccessOptions d)
 	{
-	  ConnectionHolder holder = new ConnectionHolder((DataConnectionHandle)(Object)c);
+	  ConnectionHolder holder = new ConnectionHolder((DataConnectionHandle)c);
 
 	  MySqlDataAccess dataAccess = new MySqlDataAccess(holder);
 
