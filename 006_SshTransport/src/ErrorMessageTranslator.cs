@@ -71,7 +71,7 @@ namespace SshTransport
 			if (language.Equals(LocalizationSetup.H))
 			{
 				string text = messages.H(key);
-				if (!SecurityHelpers.mg(text))
+				if (!SecurityHelpers.IsNullOrEmpty(text))
 				{
 					result = text;
 				}

@@ -48,7 +48,7 @@ namespace SshTransport
 			{
 				// An unset mode falls back to natural language mode; any other unrecognized value
 				// throws.
-				if (SecurityHelpers.mg(mode))
+				if (SecurityHelpers.IsNullOrEmpty(mode))
 				{
 					result3 = result;
 					return result3;

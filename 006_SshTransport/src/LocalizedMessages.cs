@@ -159,7 +159,7 @@ namespace SshTransport
 			if (language.Equals(LocalizationSetup.H))
 			{
 				text2 = this.messages.H(message);
-				if (!SecurityHelpers.mg(text2))
+				if (!SecurityHelpers.IsNullOrEmpty(text2))
 				{
 					text = text2;
 				}

@@ -239,7 +239,7 @@ namespace SshTransport
 			buffer.Append("SELECT TABLE_CATALOG AS `catalog`, TABLE_SCHEMA AS `schema`, TABLE_NAME AS `name` FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_TYPE='BASE TABLE'");
 			// When the database name is empty, no schema filter is added and base tables from
 			// every database are listed.
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" AND TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -299,7 +299,7 @@ namespace SshTransport
 
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("select TABLE_CATALOG AS `catalog`, TABLE_SCHEMA AS `schema`, TABLE_NAME AS `name`, IS_UPDATABLE, VIEW_DEFINITION AS definition FROM INFORMATION_SCHEMA.VIEWS");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" WHERE TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -377,7 +377,7 @@ namespace SshTransport
 			buffer.Append("FROM INFORMATION_SCHEMA.COLUMNS c  ")  ;
 			buffer.Append("WHERE ");  
 			buffer.Append("c.TABLE_NAME = '").Append(EscapeLiteral(table)).Append("' ");  
-	  		if (!SecurityHelpers.mg(schemaName))
+	  		if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append("AND c.TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -459,7 +459,7 @@ namespace SshTransport
 					  // example, a signed tiny value reports 4 instead of 3.
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 2:  
@@ -467,7 +467,7 @@ namespace SshTransport
 					  dataPrecision = 5;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 9:  
@@ -475,7 +475,7 @@ namespace SshTransport
 					  dataPrecision = 7;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 3:  
@@ -483,12 +483,12 @@ namespace SshTransport
 					  dataPrecision = 10;  
 					  if(!unsigned)  
 					    dataPrecision = 11;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 16:  
 					  bufferLength = 12;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 8:  
@@ -496,24 +496,24 @@ namespace SshTransport
 					  dataPrecision = 19;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 4:  
 					  bufferLength = 15;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 5:  
 					  bufferLength = 8;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 0: //decimal-type
 			      case 246: //decimal-type
 					  bufferLength = 7;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 10:  
 			      case 14:  
@@ -542,18 +542,18 @@ namespace SshTransport
 			      case 254: 
 					  // Binary variants use buffer length 1; character variants use 16.
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 15: // VARCHAR
 			      case 253:  
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 249:  
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 250:  
@@ -562,7 +562,7 @@ namespace SshTransport
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
 					  try 
 					  {  
-					       columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					       columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  } 
 					  catch (Exception) 
 					  {  
@@ -579,7 +579,7 @@ namespace SshTransport
 			      case 247:  
 			      case 248:  
 					  bufferLength = 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1); ;  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1); ;  
 					  decimalDigits = -1;  
 					break;  
 			      case 255:  
@@ -668,7 +668,7 @@ namespace SshTransport
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("SELECT `TABLE_SCHEMA` AS `TABLE_CAT`, NULL AS `TABLE_SCHEM`, `TABLE_NAME`, `NON_UNIQUE`, NULL AS `INDEX_QUALIFIER`, `INDEX_NAME`, 3 AS `TYPE`, `SEQ_IN_INDEX` AS `ORDINAL_POSITION`, `COLUMN_NAME`, `COLLATION` AS `ASC_OR_DESC`, `CARDINALITY`, 0 AS `PAGES`, NULL AS `FILTER_CONDITION` FROM `INFORMATION_SCHEMA`.`STATISTICS` ");
 			buffer.Append("WHERE ").Append("`TABLE_NAME` = '").Append(EscapeLiteral(table)).Append("' ");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append("AND `TABLE_SCHEMA` = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -716,7 +716,7 @@ namespace SshTransport
 					nonUnique = true;
 					// A NON_UNIQUE of 0, or a value that cannot be read, marks the index as
 					// unique.
-					if (SecurityHelpers.nQ((String)dr.GetValue(NonUniqueIndex, SqlValueType.STRING), 0) == 0)
+					if (SecurityHelpers.ParseInt((String)dr.GetValue(NonUniqueIndex, SqlValueType.STRING), 0) == 0)
 					{
 						nonUnique = false;
 					}
@@ -728,12 +728,12 @@ namespace SshTransport
 					{
 						primary = true;
 					}
-					type = SecurityHelpers.nQ((String)dr.GetValue(TypeIndex, SqlValueType.STRING), 3);
-					ordinalPosition = SecurityHelpers.nQ((String)dr.GetValue(OrdinalPositionIndex, SqlValueType.STRING), 0);
+					type = SecurityHelpers.ParseInt((String)dr.GetValue(TypeIndex, SqlValueType.STRING), 3);
+					ordinalPosition = SecurityHelpers.ParseInt((String)dr.GetValue(OrdinalPositionIndex, SqlValueType.STRING), 0);
 					columnName = (String)dr.GetValue(ColumnNameIndex, SqlValueType.STRING);
 					ascOrDesc = (String)dr.GetValue(ASCOrDESCIndex, SqlValueType.STRING);
-					cardinality = SecurityHelpers.nQ((String)dr.GetValue(CardinalityIndex, SqlValueType.STRING), 0);
-					pages = SecurityHelpers.nQ((String)dr.GetValue(PagesIndex, SqlValueType.STRING), 0);
+					cardinality = SecurityHelpers.ParseInt((String)dr.GetValue(CardinalityIndex, SqlValueType.STRING), 0);
+					pages = SecurityHelpers.ParseInt((String)dr.GetValue(PagesIndex, SqlValueType.STRING), 0);
 					filterCondition = (String)dr.GetValue(FilterConditionIndex, SqlValueType.STRING);
 					iInfo = new IndexInfo(catalogN,
 					                      schemaN,
@@ -776,7 +776,7 @@ namespace SshTransport
 
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("SELECT routine_name as name, routine_schema as `schema`, routine_type as type, routine_catalog as catalog FROM INFORMATION_SCHEMA.Routines WHERE ROUTINE_TYPE='PROCEDURE'");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" AND routine_schema = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -1012,7 +1012,7 @@ namespace SshTransport
 					builder.SetLimitOrTop(new SqlValueExpression(SqlValueType.NUMBER, "1"), null);
 					sql = builder.Build();
 				}
-				else if (SecurityHelpers.nU(this.dataConnection.GetConnectionProperty("QueryPassthrough"), false))
+				else if (SecurityHelpers.ParseBool(this.dataConnection.GetConnectionProperty("QueryPassthrough"), false))
 				{
 						sql = query.GetQuery().GetOriginal();
 				}
@@ -1587,25 +1587,25 @@ namespace SshTransport
 			String hostName = dataConnection.GetConnectionProperty("server");
 
 			// The host is taken from "server", then "host", then falls back to 127.0.0.1.
-			if (SecurityHelpers.mg(hostName))
+			if (SecurityHelpers.IsNullOrEmpty(hostName))
 			{
 				hostName = dataConnection.GetConnectionProperty("host");
 			}
 
-			if (SecurityHelpers.mg(hostName))
+			if (SecurityHelpers.IsNullOrEmpty(hostName))
 			{
 				hostName = "127.0.0.1";
 			}
 
 			// The port defaults to 3306 and the SSH port to 22 when the property is missing or not
 			// numeric.
-			int port = SecurityHelpers.nQ(dataConnection.GetConnectionProperty("port"), 3306);
+			int port = SecurityHelpers.ParseInt(dataConnection.GetConnectionProperty("port"), 3306);
 			String schemaName = dataConnection.GetConnectionProperty("database");
 			String userName = dataConnection.GetConnectionProperty("user");
 			String password = dataConnection.GetConnectionProperty("password");
-			Boolean useSSH = SecurityHelpers.nU(dataConnection.GetConnectionProperty("UseSSH"), false);
+			Boolean useSSH = SecurityHelpers.ParseBool(dataConnection.GetConnectionProperty("UseSSH"), false);
 			String sshHostName = dataConnection.GetConnectionProperty("SSHServer");
-			Int32 sshPort = SecurityHelpers.nQ(dataConnection.GetConnectionProperty("SSHPort"), 22);
+			Int32 sshPort = SecurityHelpers.ParseInt(dataConnection.GetConnectionProperty("SSHPort"), 22);
 			String sshUserName = dataConnection.GetConnectionProperty("SSHUser");
 			String sshPassword = dataConnection.GetConnectionProperty("SSHPassword");
 			String sshFingerPrint = dataConnection.GetConnectionProperty("SSHServerFingerPrint");

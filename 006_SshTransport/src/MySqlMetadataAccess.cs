@@ -332,11 +332,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		MultiValueMap<string, ColumnInfoSet> tableColumns = new MultiValueMap<string, ColumnInfoSet>();
 		// Criteria translation and column checks only run when the statement names a table. An
 		// unknown system table name throws from GetColumns here.
-		check = table != null && !SecurityHelpers.mg(table.GetName());
+		check = table != null && !SecurityHelpers.IsNullOrEmpty(table.GetName());
 		if (check)
 		{
 			ColumnInfo[] columns = GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-			check = !SecurityHelpers.mg(statement.GetTableName());
+			check = !SecurityHelpers.IsNullOrEmpty(statement.GetTableName());
 			if (check)
 			{
 				// Column sets are keyed by the lower-cased table name.
@@ -361,7 +361,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			string tableName = null;
 			string schemaName = null;
 			bool includePseudoColumns = false;
-			includePseudoColumns = SecurityHelpers.nU(this.GetCriteriaValue(statement, "IsPseudoColumn", parameters), false);
+			includePseudoColumns = SecurityHelpers.ParseBool(this.GetCriteriaValue(statement, "IsPseudoColumn", parameters), false);
 			string catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
 			// Name criteria are first read as patterns. The pattern is kept in a field so the
 			// fetch methods can filter their rows by it afterwards, while a plain name derived
@@ -451,7 +451,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 									if (check)
 									{
 										string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-										bool keyOnly = SecurityHelpers.nU(isKey, false);
+										bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 										// keyType 3 keeps only key columns and marks them IsKey.
 										// keyType 1 returns all columns.
 										rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, keyOnly ? 3 : 1, includePseudoColumns, customTableColumns);
@@ -462,7 +462,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 										if (check)
 										{
 											string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-											bool keyOnly = SecurityHelpers.nU(isKey, false);
+											bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 											rows = new ParameterCollection<ColumnMeta>();
 											// The columns of the views of the name or pattern (none: of every view), not of the tables.
 											foreach (TableInfo view in connection.r(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
@@ -503,7 +503,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 														if (check)
 														{
 															string isForeignKey = this.GetCriteriaValue(statement, "IsForeignKey", parameters);
-															bool foreignKeyOnly = SecurityHelpers.nU(isForeignKey, false);
+															bool foreignKeyOnly = SecurityHelpers.ParseBool(isForeignKey, false);
 															// Key type codes: 2 means primary and foreign keys,
 															// 3 primary only, 4 foreign only. IsForeignKey is
 															// checked first and wins over IsKey.
@@ -516,7 +516,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 															else
 															{
 																string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-																bool keyOnly = SecurityHelpers.nU(isKey, false);
+																bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 																check = keyOnly;
 																if (check)
 																{
@@ -891,22 +891,22 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						ColumnMeta row = RowFactory.y();
 						// Id is read from the table's first key column. When no key column is
 						// known, the result's own "Id" cell is used instead.
-						row.oo("Id", resultRow.hu(SecurityHelpers.mg(keyColumn) ? "Id" : keyColumn));
+						row.oo("Id", resultRow.hu(SecurityHelpers.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
 						row.oo("Batch", batchId);
 						row.oo("Operation", operation);
 						// A row that does not report Success as true is treated as failed. A
 						// Message is only written when an error message exists.
-						check = SecurityHelpers.nU(resultRow.hu("Success"), false);
+						check = SecurityHelpers.ParseBool(resultRow.hu("Success"), false);
 						if (!check)
 						{
 							string errorMessage = resultRow.hu("ErrorMessage");
 							string statusCode = resultRow.hu("ErrorStatusCode");
-							check = SecurityHelpers.mg(errorMessage);
+							check = SecurityHelpers.IsNullOrEmpty(errorMessage);
 							if (!check)
 							{
 								// The message is "status:message", for example "404:Not found". It
 								// is plain "FAILED" when no status code came back.
-								string message = SecurityHelpers.mg(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
+								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
 								row.oo("Message", message);
 							}
 						}
@@ -945,7 +945,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					int statusCodeIndex = metadata.H("ErrorStatusCode", (string)null);
 					int errorMessageIndex = metadata.H("ErrorMessage", (string)null);
 					// -1 means no key column, so Id is left out of the rows below.
-					int keyIndex = SecurityHelpers.mg(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
+					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
 					while (resultSet.Next())
 					{
 						ColumnMeta row = RowFactory.y();
@@ -961,10 +961,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						{
 							string errorMessage = (string)resultSet.GetValue(errorMessageIndex, 16);
 							string statusCode = (string)resultSet.GetValue(statusCodeIndex, 16);
-							check = SecurityHelpers.mg(errorMessage);
+							check = SecurityHelpers.IsNullOrEmpty(errorMessage);
 							if (!check)
 							{
-								string message = SecurityHelpers.mg(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
+								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
 								row.oo("Message", message);
 							}
 						}
@@ -1302,7 +1302,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			ColumnMeta row = RowFactory.y();
 			ColumnInfo column = columns.c(index);
-			bool isPseudoColumn = SecurityHelpers.nU(column.GetExtraInfo("IsPseudoColumn"), false);
+			bool isPseudoColumn = SecurityHelpers.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
 			// When IsPseudoColumn is requested, only pseudo columns are returned. Otherwise
 			// ordinary columns are returned, plus only those pseudo columns that the PseudoColumns
 			// property allows for this table.
@@ -1359,7 +1359,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			// The generic name for the type code is the fallback when there is no extension, or
 			// when it gives an empty name.
-			check = SecurityHelpers.mg(dataTypeName);
+			check = SecurityHelpers.IsNullOrEmpty(dataTypeName);
 			if (check)
 			{
 				dataTypeName = DataTypeNames.b(dataType);
@@ -1390,7 +1390,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				row.oo("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
 			}
-			bool isArray = SecurityHelpers.nU(column.GetExtraInfo("IsArray"), false);
+			bool isArray = SecurityHelpers.ParseBool(column.GetExtraInfo("IsArray"), false);
 			row.oo("IsArray", isArray ? "true" : "false");
 			row.oo("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 			check = column.GetPrecision() > -1;
@@ -1539,7 +1539,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			procedures.G(5, this.procedureNamePattern, "ProcedureName");
 		}
 		// ProcedureType is only applied as a filter when it is non-empty.
-		check = !SecurityHelpers.mg(procedureType);
+		check = !SecurityHelpers.IsNullOrEmpty(procedureType);
 		if (check) {
 			procedures.G(5, procedureType, "ProcedureType");
 		}
@@ -1573,7 +1573,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (!check) {
 			procedureParameters.G(5, this.columnNamePattern, "ColumnName");
 		}
-		check = !SecurityHelpers.mg(parameterName);
+		check = !SecurityHelpers.IsNullOrEmpty(parameterName);
 		if (check) {
 			procedureParameters.G(5, parameterName, "ColumnName");
 		}
@@ -1593,7 +1593,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("NumbericScale", "" + info.GetScale());
 			row.oo("IsNullable", "" + info.GetIsNullable());
 			row.oo("IsRequired", "" + info.GetIsRequired());
-			bool isArray = SecurityHelpers.nU(info.GetExtraInfo("IsArray"), false);
+			bool isArray = SecurityHelpers.ParseBool(info.GetExtraInfo("IsArray"), false);
 			row.oo("IsArray", isArray ? "true" : "false");
 			row.oo("Description", info.GetDescription());
 			row.oo("Ordinal", "" + info.GetOrdinal());
@@ -1622,7 +1622,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	{
 		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
 		SqlReplicateStatement replicate = null;
-		bool check = SecurityHelpers.mg(query);
+		bool check = SecurityHelpers.IsNullOrEmpty(query);
 		// An empty query lists the status of every replication. Otherwise the query is parsed as a
 		// REPLICATE statement.
 		if (!check)
@@ -2306,7 +2306,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					if (!check) {
 						throw new SerializationException("ParseReference", MessageFormatter.y("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
-					check = SecurityHelpers.mg(name) || SecurityHelpers.mg(value);
+					check = SecurityHelpers.IsNullOrEmpty(name) || SecurityHelpers.IsNullOrEmpty(value);
 					if (!check) {
 						overrides.Add(new ColumnOverride(name, value));
 					}
@@ -2365,7 +2365,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("IsKey", "true");
 			row.oo("IsForeignKey", "false");
 			string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
-			bool isEmpty = SecurityHelpers.mg(primaryKeyName);
+			bool isEmpty = SecurityHelpers.IsNullOrEmpty(primaryKeyName);
 			if (!isEmpty)
 			{
 				row.oo("PrimaryKeyName", primaryKeyName);
@@ -2682,7 +2682,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatStringFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
@@ -2712,7 +2712,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatNumericFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
@@ -2740,7 +2740,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatTimeDateFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
@@ -2803,7 +2803,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static string GetIsUpdateable(TableInfo info, string tableType)
 	{
 		bool defaultValue;
-		bool check = SecurityHelpers.mg(tableType);
+		bool check = SecurityHelpers.IsNullOrEmpty(tableType);
 		if (check)
 		{
 			tableType = info.GetTableType();
@@ -2820,7 +2820,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			defaultValue = true;
 		}
 		
-		string result = SecurityHelpers.nU(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+		string result = SecurityHelpers.ParseBool(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
 		return result;
 	}
 

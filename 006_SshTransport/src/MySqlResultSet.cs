@@ -573,7 +573,7 @@ namespace SshTransport
       schema = column.schemaName;
 
       // When the catalog passes this check, the schema value is used as the catalog.
-      if (SecurityHelpers.mg(catalog))
+      if (SecurityHelpers.IsNullOrEmpty(catalog))
       {
         catalog = schema;
       }

@@ -347,7 +347,7 @@ namespace SshTransport
 			int i;
 			char c;
 
-			if (SecurityHelpers.mg(_in))
+			if (SecurityHelpers.IsNullOrEmpty(_in))
 			{
 				return _in;
 			}
@@ -404,7 +404,7 @@ namespace SshTransport
             try
             {
                 TextBuffer sb = new TextBuffer();
-                if (!SecurityHelpers.mg(_sql))
+                if (!SecurityHelpers.IsNullOrEmpty(_sql))
                 {
                     SqlTokenizer tokenizer = new SqlTokenizer(_sql);
                     int lastTokenEnd = 0;

@@ -156,7 +156,7 @@ namespace SshTransport {
         public void LoadServerCertificate(String trustedCertsFile) {
             serverCertificate = trustedCertsFile;
             bool args = false;
-            if (!SecurityHelpers.S(trustedCertsFile)) {
+            if (!SecurityHelpers.IsNullOrEmpty(trustedCertsFile)) {
                 try {
                     engine.L(trustedCertsFile);
                     args = true;

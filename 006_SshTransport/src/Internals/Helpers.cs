@@ -10,8 +10,6 @@ namespace SshTransport
 	internal static class SecurityHelpers
 	{
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
-		public static bool mg(string value) { return string.IsNullOrEmpty(value); }
-		public static bool S(string value) { return string.IsNullOrEmpty(value); }
 		public static string S(string value, bool keepNull) { return value == null ? (keepNull ? null : "") : value; }
 
 		/// <summary>Connection property key of a setting name: lower case, without blanks ("Use SSL" gives "usessl").</summary>
@@ -36,12 +34,6 @@ namespace SshTransport
 			int result;
 			return (value != null && int.TryParse(value.Trim(), out result)) ? result : defaultValue;
 		}
-
-		/// <summary>The number a setting gives, or the default when it gives none.</summary>
-		public static int nQ(string value, int defaultValue) { return ParseInt(value, defaultValue); }
-
-		/// <summary>The true/false a setting gives, or the default when it gives none.</summary>
-		public static bool nU(string value, bool defaultValue) { return ParseBool(value, defaultValue); }
 
 		/// <summary>The parts of a text between separators, trimmed; null for null text.</summary>
 		public static string[] nz(string value, string separator)

@@ -400,7 +400,7 @@ namespace SshTransport
 		public static ParameterCollection<string> c(string setting, string table)
 		{
 			ParameterCollection<string> columns = new ParameterCollection<string>();
-			if (SecurityHelpers.mg(setting)) return columns;
+			if (SecurityHelpers.IsNullOrEmpty(setting)) return columns;
 			foreach (string item in setting.Split(','))
 			{
 				int eq = item.IndexOf('=');
