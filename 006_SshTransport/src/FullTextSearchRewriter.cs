@@ -12,7 +12,7 @@ namespace SshTransport
 				SqlFormulaColumn sqlFormulaColumn = (SqlFormulaColumn)criteria.GetLeft();
 				// Only a SEARCH call with at least two arguments is rewritten; others pass through
 				// to the base rewriter.
-				if (SecurityHelpers.np("SEARCH", sqlFormulaColumn.GetColumnName()))
+				if (SecurityHelpers.MatchesWildcard("SEARCH", sqlFormulaColumn.GetColumnName()))
 				{
 					SqlCollection<SqlExpression> expressions = sqlFormulaColumn.GetParameters();
 					if (expressions.Size() >= 2)
@@ -36,11 +36,11 @@ namespace SshTransport
 			string result = "IN NATURAL LANGUAGE MODE";
 			string result2 = "IN BOOLEAN MODE";
 			string result3;
-			if (SecurityHelpers.np("NATURAL", mode))
+			if (SecurityHelpers.MatchesWildcard("NATURAL", mode))
 			{
 				result3 = result;
 			}
-			else if (SecurityHelpers.np("BOOLEAN", mode))
+			else if (SecurityHelpers.MatchesWildcard("BOOLEAN", mode))
 			{
 				result3 = result2;
 			}

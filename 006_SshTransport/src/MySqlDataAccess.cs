@@ -433,8 +433,8 @@ namespace SshTransport
 						unsigned = true;
 					sDataType = sDataType.ToLower();
 					columnName = (String)dr.GetValue(ColumnIndex, SqlValueType.STRING);
-					bool nullable = SecurityHelpers.np("YES", (String)dr.GetValue(NullableIndex, SqlValueType.STRING));  
-					primaryKey = SecurityHelpers.np("PRI", (String)dr.GetValue(PrimaryKeyIndex, SqlValueType.STRING));    
+					bool nullable = SecurityHelpers.MatchesWildcard("YES", (String)dr.GetValue(NullableIndex, SqlValueType.STRING));  
+					primaryKey = SecurityHelpers.MatchesWildcard("PRI", (String)dr.GetValue(PrimaryKeyIndex, SqlValueType.STRING));    
 					String tableName = (String)dr.GetValue(TableIndex, SqlValueType.STRING);  
 					String catalogValue = (String)dr.GetValue(CatalogIndex, SqlValueType.STRING);
 					String catalogName;
@@ -607,7 +607,7 @@ namespace SshTransport
 			      while (index < values.Length)  
 			      {  
 			        String p = values[index];  
-			        if(SecurityHelpers.np("AUTO_INCREMENT", p))  
+			        if(SecurityHelpers.MatchesWildcard("AUTO_INCREMENT", p))  
 			        {  
 			          autoInc = true;  
 			          break; 
@@ -724,7 +724,7 @@ namespace SshTransport
 					indexName = (String)dr.GetValue(IndexNameIndex, SqlValueType.STRING);
 					Boolean primary = false;
 					// MySQL names the primary key index PRIMARY.
-					if (SecurityHelpers.np(indexName, "PRIMARY"))
+					if (SecurityHelpers.MatchesWildcard(indexName, "PRIMARY"))
 					{
 						primary = true;
 					}
@@ -1200,7 +1200,7 @@ namespace SshTransport
 			ResponseReader record = (this.batchEntries.U() > 0) ? this.batchEntries.Jh(this.batchEntries.U() - 1) : null;
 			SqlParser lastParser = (record == null) ? null : record.A();
 
-			if (lastParser == null || !SecurityHelpers.np(lastParser.GetOriginal(), parser.GetOriginal()))
+			if (lastParser == null || !SecurityHelpers.MatchesWildcard(lastParser.GetOriginal(), parser.GetOriginal()))
 			{
 				SqlBuilder builder = SqlBuilder.CreateBuilder("MySQL");
 				RebuildOptions options = RebuildOptions.MySQL.Clone();

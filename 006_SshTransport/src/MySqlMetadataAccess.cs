@@ -149,77 +149,77 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	public override ColumnInfo[] GetColumns(string catalog, string schema, string tableName)
 	{
 		ColumnInfoSet columns;
-		bool matches = SecurityHelpers.np("sys_catalogs", tableName);
+		bool matches = SecurityHelpers.MatchesWildcard("sys_catalogs", tableName);
 		if (matches)
 		{
 			columns = this.GetCatalogsMetadata();
 		}
 		else
 		{
-			matches = SecurityHelpers.np("sys_schemas", tableName);
+			matches = SecurityHelpers.MatchesWildcard("sys_schemas", tableName);
 			if (matches)
 			{
 				columns = this.GetSchemasMetadata();
 			}
 			else
 			{
-				matches = SecurityHelpers.np("sys_tables", tableName);
+				matches = SecurityHelpers.MatchesWildcard("sys_tables", tableName);
 				if (matches)
 				{
 					columns = this.GetTablesMetadata();
 				}
 				else
 				{
-					matches = SecurityHelpers.np("sys_views", tableName);
+					matches = SecurityHelpers.MatchesWildcard("sys_views", tableName);
 					if (matches)
 					{
 						columns = this.GetViewsMetadata();
 					}
 					else
 					{
-						matches = SecurityHelpers.np("sys_tablesviews", tableName);
+						matches = SecurityHelpers.MatchesWildcard("sys_tablesviews", tableName);
 						if (matches)
 						{
 							columns = this.GetTablesViewsMetadata();
 						}
 						else
 						{
-							matches = SecurityHelpers.np("sys_tablecolumns", tableName);
+							matches = SecurityHelpers.MatchesWildcard("sys_tablecolumns", tableName);
 							if (matches)
 							{
 								columns = this.GetTableColumnsMetadata();
 							}
 							else
 							{
-								matches = SecurityHelpers.np("sys_viewcolumns", tableName);
+								matches = SecurityHelpers.MatchesWildcard("sys_viewcolumns", tableName);
 								if (matches)
 								{
 									columns = this.GetViewColumnsMetadata();
 								}
 								else
 								{
-									matches = SecurityHelpers.np("sys_procedures", tableName);
+									matches = SecurityHelpers.MatchesWildcard("sys_procedures", tableName);
 									if (matches)
 									{
 										columns = this.GetProceduresMetadata();
 									}
 									else
 									{
-										matches = SecurityHelpers.np("sys_procedureparameters", tableName);
+										matches = SecurityHelpers.MatchesWildcard("sys_procedureparameters", tableName);
 										if (matches)
 										{
 											columns = this.GetProcedureParametersMetadata();
 										}
 										else
 										{
-											matches = SecurityHelpers.np("sys_keycolumns", tableName);
+											matches = SecurityHelpers.MatchesWildcard("sys_keycolumns", tableName);
 											if (matches)
 											{
 												columns = this.GetKeyColumnsMetadata();
 											}
 											else
 											{
-												matches = SecurityHelpers.np("sys_foreignkeys", tableName);
+												matches = SecurityHelpers.MatchesWildcard("sys_foreignkeys", tableName);
 												if (matches)
 												{
 													columns = this.GetForeignKeysMetadata();
@@ -228,56 +228,56 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 												{
 													// Both spellings of the connection properties table
 													// share one definition.
-													matches = SecurityHelpers.np("sys_connection_props", tableName) || SecurityHelpers.np("sys_connection_properties", tableName);
+													matches = SecurityHelpers.MatchesWildcard("sys_connection_props", tableName) || SecurityHelpers.MatchesWildcard("sys_connection_properties", tableName);
 													if (matches)
 													{
 														columns = this.GetConnectionPropsMetadata();
 													}
 													else
 													{
-														matches = SecurityHelpers.np("sys_sqlinfo", tableName);
+														matches = SecurityHelpers.MatchesWildcard("sys_sqlinfo", tableName);
 														if (matches)
 														{
 															columns = this.GetSqlInfoMetadata();
 														}
 														else
 														{
-															matches = SecurityHelpers.np("sys_querystats", tableName);
+															matches = SecurityHelpers.MatchesWildcard("sys_querystats", tableName);
 															if (matches)
 															{
 																columns = this.GetQueryStatsMetadata();
 															}
 															else
 															{
-																matches = SecurityHelpers.np("sys_syncstatus", tableName);
+																matches = SecurityHelpers.MatchesWildcard("sys_syncstatus", tableName);
 																if (matches)
 																{
 																	columns = this.GetSyncStatusMetadata();
 																}
 																else
 																{
-																	matches = SecurityHelpers.np("sys_identity", tableName);
+																	matches = SecurityHelpers.MatchesWildcard("sys_identity", tableName);
 																	if (matches)
 																	{
 																		columns = this.GetIdentityMetadata();
 																	}
 																	else
 																	{
-																		matches = SecurityHelpers.np("sys_indexes", tableName);
+																		matches = SecurityHelpers.MatchesWildcard("sys_indexes", tableName);
 																		if (matches)
 																		{
 																			columns = this.GetIndexesMetadata();
 																		}
 																		else
 																		{
-																			matches = SecurityHelpers.np("sys_options", tableName);
+																			matches = SecurityHelpers.MatchesWildcard("sys_options", tableName);
 																			if (matches)
 																			{
 																				columns = this.GetOptionsMetadata();
 																			}
 																			else
 																			{
-																				matches = SecurityHelpers.np("sys_information", tableName);
+																				matches = SecurityHelpers.MatchesWildcard("sys_information", tableName);
 																				if (matches)
 																				{
 																					columns = this.GetInformationMetadata();
@@ -411,21 +411,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = statement.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals((object)false));
 			if (!check)
 			{
-				check = SecurityHelpers.np("sys_catalogs", statement.GetTableName());
+				check = SecurityHelpers.MatchesWildcard("sys_catalogs", statement.GetTableName());
 				if (check)
 				{
 					rows = this.GetCatalogs(customCatalogs);
 				}
 				else
 				{
-					check = SecurityHelpers.np("sys_schemas", statement.GetTableName());
+					check = SecurityHelpers.MatchesWildcard("sys_schemas", statement.GetTableName());
 					if (check)
 					{
 						rows = this.GetSchemas(catalogName);
 					}
 					else
 					{
-						check = SecurityHelpers.np("sys_tables", statement.GetTableName());
+						check = SecurityHelpers.MatchesWildcard("sys_tables", statement.GetTableName());
 						if (check)
 						{
 							string[] tableTypes = this.GetCriteriaValues(statement, "TableType", parameters);
@@ -433,21 +433,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						}
 						else
 						{
-							check = SecurityHelpers.np("sys_views", statement.GetTableName());
+							check = SecurityHelpers.MatchesWildcard("sys_views", statement.GetTableName());
 							if (check)
 							{
 								rows = this.GetViews(catalogName, schemaName, tableName, customViews);
 							}
 							else
 							{
-								check = SecurityHelpers.np("sys_tablesviews", statement.GetTableName());
+								check = SecurityHelpers.MatchesWildcard("sys_tablesviews", statement.GetTableName());
 								if (check)
 								{
 									rows = this.GetTablesAndViews(catalogName, schemaName, tableName);
 								}
 								else
 								{
-									check = SecurityHelpers.np("sys_tablecolumns", statement.GetTableName());
+									check = SecurityHelpers.MatchesWildcard("sys_tablecolumns", statement.GetTableName());
 									if (check)
 									{
 										string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
@@ -458,7 +458,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 									}
 									else
 									{
-										check = SecurityHelpers.np("sys_viewcolumns", statement.GetTableName());
+										check = SecurityHelpers.MatchesWildcard("sys_viewcolumns", statement.GetTableName());
 										if (check)
 										{
 											string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
@@ -469,14 +469,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 										}
 										else
 										{
-											check = SecurityHelpers.np("sys_indexes", statement.GetTableName());
+											check = SecurityHelpers.MatchesWildcard("sys_indexes", statement.GetTableName());
 											if (check)
 											{
 												rows = this.GetIndexes(catalogName, schemaName, tableName);
 											}
 											else
 											{
-												check = SecurityHelpers.np("sys_procedures", statement.GetTableName());
+												check = SecurityHelpers.MatchesWildcard("sys_procedures", statement.GetTableName());
 												if (check)
 												{
 													// Procedures re-read catalog and schema without
@@ -489,7 +489,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 												}
 												else
 												{
-													check = SecurityHelpers.np("sys_procedureparameters", statement.GetTableName());
+													check = SecurityHelpers.MatchesWildcard("sys_procedureparameters", statement.GetTableName());
 													if (check)
 													{
 														catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
@@ -499,7 +499,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 													}
 													else
 													{
-														check = SecurityHelpers.np("sys_keycolumns", statement.GetTableName());
+														check = SecurityHelpers.MatchesWildcard("sys_keycolumns", statement.GetTableName());
 														if (check)
 														{
 															string isForeignKey = this.GetCriteriaValue(statement, "IsForeignKey", parameters);
@@ -528,7 +528,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 														}
 														else
 														{
-															check = SecurityHelpers.np("sys_foreignkeys", statement.GetTableName());
+															check = SecurityHelpers.MatchesWildcard("sys_foreignkeys", statement.GetTableName());
 															if (check)
 															{
 																// 5 selects imported foreign keys. ForeignKeyType =
@@ -536,7 +536,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																// keys. Any other value keeps the imports.
 																int keyType = 5;
 																string foreignKeyType = this.GetCriteriaValue(statement, "ForeignKeyType", parameters);
-																check = SecurityHelpers.np("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																check = SecurityHelpers.MatchesWildcard("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
 																if (check)
 																{
 																	keyType = 6;
@@ -545,7 +545,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 															}
 															else
 															{
-																check = SecurityHelpers.np("sys_connection_props", statement.GetTableName()) || SecurityHelpers.np("sys_connection_properties", statement.GetTableName());
+																check = SecurityHelpers.MatchesWildcard("sys_connection_props", statement.GetTableName()) || SecurityHelpers.MatchesWildcard("sys_connection_properties", statement.GetTableName());
 																if (check)
 																{
 																	ConnectionPropertyList properties = ProviderConfig.BuildPropertyMetadata();
@@ -608,14 +608,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																}
 																else
 																{
-																	check = SecurityHelpers.np("sys_sqlinfo", statement.GetTableName());
+																	check = SecurityHelpers.MatchesWildcard("sys_sqlinfo", statement.GetTableName());
 																	if (check)
 																	{
 																		rows = this.GetSqlInfo(statement.GetCriteria(), this.connection);
 																	}
 																	else
 																	{
-																		check = SecurityHelpers.np("sys_querystats", statement.GetTableName());
+																		check = SecurityHelpers.MatchesWildcard("sys_querystats", statement.GetTableName());
 																		if (check)
 																		{
 																			string id = this.GetCriteriaValue(statement, "Id", parameters);
@@ -624,7 +624,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																		}
 																		else
 																		{
-																			check = SecurityHelpers.np("sys_syncstatus", statement.GetTableName());
+																			check = SecurityHelpers.MatchesWildcard("sys_syncstatus", statement.GetTableName());
 																			if (check)
 																			{
 																				string replicateQuery = this.GetCriteriaValue(statement, "Query", parameters);
@@ -632,21 +632,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			}
 																			else
 																			{
-																				check = SecurityHelpers.np("sys_identity", statement.GetTableName());
+																				check = SecurityHelpers.MatchesWildcard("sys_identity", statement.GetTableName());
 																				if (check)
 																				{
 																					rows = this.GetIdentities();
 																				}
 																				else
 																				{
-																					check = SecurityHelpers.np("sys_options", statement.GetTableName());
+																					check = SecurityHelpers.MatchesWildcard("sys_options", statement.GetTableName());
 																					if (check)
 																					{
 																						rows = GetOptions(statement.GetCriteria());
 																					}
 																					else
 																					{
-																						check = SecurityHelpers.np("sys_information", statement.GetTableName());
+																						check = SecurityHelpers.MatchesWildcard("sys_information", statement.GetTableName());
 																						if (check)
 																						{
 																							rows = this.GetInformation();
@@ -1154,7 +1154,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			values.Add(GetIsUpdateable(info, null));
 			// A TABLE row fills the table extras and puts null in every view slot. Any other type
 			// does the reverse, so every row has the same width.
-			bool isTable = SecurityHelpers.np("TABLE", info.GetTableType());
+			bool isTable = SecurityHelpers.MatchesWildcard("TABLE", info.GetTableType());
 			// When a customized group is null, its slots are skipped entirely instead of being
 			// padded with nulls.
 			check = customTables != null;
@@ -1338,7 +1338,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = columnName != null;
 			if (check)
 			{
-				check = SecurityHelpers.np(columnName, columns.H(index));
+				check = SecurityHelpers.MatchesWildcard(columnName, columns.H(index));
 				if (!check)
 				{
 					continue;
@@ -2810,7 +2810,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		// Views default to not updatable and everything else to updatable. An IsUpdateable extra
 		// info value overrides the default.
-		check = SecurityHelpers.np("VIEW", tableType);
+		check = SecurityHelpers.MatchesWildcard("VIEW", tableType);
 		if (check)
 		{
 			defaultValue = false;
@@ -3093,7 +3093,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		public bool MatchesName(ColumnOverride other)
 		{
 			bool result;
-			bool check = SecurityHelpers.np(Name, other.Name);
+			bool check = SecurityHelpers.MatchesWildcard(Name, other.Name);
 			if (check)
 			{
 				result = true;

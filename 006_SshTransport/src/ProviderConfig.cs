@@ -117,41 +117,41 @@ namespace SshTransport {
     }
 
     /// <summary>
-    /// Maps a lookup key to a default value. Each branch tests the key with SecurityHelpers.np, and
+    /// Maps a lookup key to a default value. Each branch tests the key with SecurityHelpers.MatchesWildcard, and
     /// the first match wins, so keys earlier in the chain take priority. Unknown keys return null.
     /// </summary>
     public static string GetDefaultValue(string name) {
-      // Branch order matters if np can match more than one key for a given name, because only the
+      // Branch order matters if MatchesWildcard can match more than one key for a given name, because only the
       // first matching branch is used.
-      if(SecurityHelpers.np("Product", name))
+      if(SecurityHelpers.MatchesWildcard("Product", name))
         return ProviderConfig.ProductDisplayName;
-      else if(SecurityHelpers.np("Version", name))
+      else if(SecurityHelpers.MatchesWildcard("Version", name))
         return "19.0.7285.0";
-      else if(SecurityHelpers.np("Datasource", name))
+      else if(SecurityHelpers.MatchesWildcard("Datasource", name))
         return ProviderConfig.DefaultDataSource;
-      else if(SecurityHelpers.np("NodeId", name))
+      else if(SecurityHelpers.MatchesWildcard("NodeId", name))
         return NodeIdProvider.b();
-      else if(SecurityHelpers.np("HelpURL", name))
+      else if(SecurityHelpers.MatchesWildcard("HelpURL", name))
         return "https://docs.example/help/DME/ado/default.htm";
-      else if(SecurityHelpers.np("SKU", name))
+      else if(SecurityHelpers.MatchesWildcard("SKU", name))
         return "DME";
-      else if(SecurityHelpers.np("License", name))
+      else if(SecurityHelpers.MatchesWildcard("License", name))
         return LicenseKeyValidator.D();
-      else if(SecurityHelpers.np("Location", name))
+      else if(SecurityHelpers.MatchesWildcard("Location", name))
         return Assembly.GetExecutingAssembly().Location;
-      else if(SecurityHelpers.np("Environment", name))
+      else if(SecurityHelpers.MatchesWildcard("Environment", name))
         return Environment.Version.ToString();
-      else if(SecurityHelpers.np("DataSyncVersion", name))
+      else if(SecurityHelpers.MatchesWildcard("DataSyncVersion", name))
         return "Starter";
-      else if(SecurityHelpers.np("DataSyncCategory", name))
+      else if(SecurityHelpers.MatchesWildcard("DataSyncCategory", name))
         return "Source,Destination";
-      else if(SecurityHelpers.np("AppCfg", name))
+      else if(SecurityHelpers.MatchesWildcard("AppCfg", name))
         return "";
-      else if(SecurityHelpers.np("DefaultLocation", name))
+      else if(SecurityHelpers.MatchesWildcard("DefaultLocation", name))
         return GetDefaultLocation();
-      else if(SecurityHelpers.np("RealDB", name))
+      else if(SecurityHelpers.MatchesWildcard("RealDB", name))
         return "true";
-      else if(SecurityHelpers.np("SNO", name)) {
+      else if(SecurityHelpers.MatchesWildcard("SNO", name)) {
         // Any exception from LicenseKeyValidator.G is swallowed, so callers receive null for "SNO"
         // both when the lookup fails and when it returns null.
         try {

@@ -619,7 +619,7 @@ namespace SshTransport {
 
         public void ValidateHostKey(byte[] key, String fingerprint, String keyAlgorithm, String certSubject, String certIssuer, String status, bool[] accept) {
             if(this.allowedFingerprint != null && this.allowedFingerprint.Length > 0) {
-                if(!SecurityHelpers.np(this.allowedFingerprint,fingerprint)) {
+                if(!SecurityHelpers.MatchesWildcard(this.allowedFingerprint,fingerprint)) {
                     accept[0] = false;
                     return;
                 }

@@ -106,7 +106,7 @@ namespace SshTransport
 		}
 
 		/// <summary>True when name matches the pattern, where '*' stands for any text and '?' for one character.</summary>
-		public static bool np(string pattern, string name)
+		public static bool MatchesWildcard(string pattern, string name)
 		{
 			if (name == null) return false;
 			string regex = "^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("\\*", ".*").Replace("\\?", ".") + "$";

@@ -163,7 +163,7 @@ namespace SshTransport
 	/// <summary>Wildcard match: Matches(value, pattern) where '*' stands for any text and '?' for one character.</summary>
 	internal static class WildcardMatcher
 	{
-		public static bool Matches(string value, string pattern) { return SecurityHelpers.np(pattern, value); }
+		public static bool Matches(string value, string pattern) { return SecurityHelpers.MatchesWildcard(pattern, value); }
 	}
 
 	/// <summary>
