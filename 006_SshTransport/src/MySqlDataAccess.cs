@@ -422,7 +422,7 @@ namespace SshTransport
 					// DATA_TYPE is upper-cased before lookup. The lookup also sets binaryFlag[0],
 					// which is read below for the string and blob types.
 					columnTypeName = ((String)dr.GetValue(IntTypeIndex, SqlValueType.STRING)).ToUpper();
-					int mySqlDataTypeID = PacketParser.V(columnTypeName, binaryFlag);
+					int mySqlDataTypeID = PacketParser.GetTypeCode(columnTypeName, binaryFlag);
 					String tempDataType = ((String)dr.GetValue(TextTypeIndex, SqlValueType.STRING)).ToUpper();
 					String sDataType = (columnTypeName);
 					// Signedness comes from the full COLUMN_TYPE text, for example "int(11)
@@ -888,7 +888,7 @@ namespace SshTransport
 								break;
 						}
 
-						Int32 mySqlFieldType = PacketParser.D(info.GetDataType());
+						Int32 mySqlFieldType = PacketParser.GetDataTypeOfTypeCode(info.GetDataType());
 						String tName = info.GetTypeName();
 						String tTypeFor = info.GetCharacterSet();
 						String tPrecision = info.GetCollation();
@@ -1395,9 +1395,9 @@ namespace SshTransport
 
 			try 
 			{
-				PacketParser.w(packet, fieldCount, parameters, c.GetResultEncoding());
+				PacketParser.WriteExecute(packet, fieldCount, parameters, c.GetResultEncoding());
 				
-				byte[] packetData = PacketParser.X(packet.ToArray(), 0);
+				byte[] packetData = PacketParser.FramePacket(packet.ToArray(), 0);
 				ResponsePackets preparedStmtPacket = clientPacket.SendRequest(packetData, true);
 	
 				if (preparedStmtPacket == null)
@@ -1406,12 +1406,12 @@ namespace SshTransport
 				}
 	
 				byte[] data = preparedStmtPacket.ReadNext(true);
-				Int32 type = PacketParser.f(data);
+				Int32 type = PacketParser.GetFieldCount(data);
 				// Type 0 is treated as an OK packet and type 255 as an error packet. Any other
 				// first byte falls through and the method returns null.
 				if (type == 0)
 				{
-					OkPacket sqlOkPacket = PacketParser.U(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
+					OkPacket sqlOkPacket = PacketParser.ReadOkPacket(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 	
 					// Only a positive insert id produces a result with columns and the id; a zero
 					// id yields just the affected-row count.
@@ -1431,7 +1431,7 @@ namespace SshTransport
 				}
 				else if (type == 255)
 				{
-					ErrorPacket sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
+					ErrorPacket sqlErrPacket = PacketParser.ReadErrorPacket(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 					// Error code 1053 is raised as a ServerException; every other error becomes a
 					// SerializationException with the full display text.
 					if (sqlErrPacket.GetErrorCode() == 1053)

@@ -99,7 +99,7 @@ namespace SshTransport
 
           packet = packets.ReadNext(true);
 
-          packetLength = (packet == null) ? 0 : PacketParser.q(packet);
+          packetLength = (packet == null) ? 0 : PacketParser.GetPacketLength(packet);
 
           try
           {
@@ -124,7 +124,7 @@ namespace SshTransport
             // an insert id of 0 or less is stored as null.
             if (marker == 0)
             {
-              OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
+              OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
               hasMoreResults = ok.HasStatusFlag(8);
 
@@ -150,7 +150,7 @@ namespace SshTransport
             // other code becomes a SerializationException.
             if (marker == 255)
             {
-              ErrorPacket error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
+              ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
               if (error.GetErrorCode() == 1053)
               {
@@ -164,7 +164,7 @@ namespace SshTransport
             // offsets are parsed into it.
             this.PrepareRow(packet);
 
-            PacketParser.E(rowBuffer, packet, columnCount);
+            PacketParser.ReadRowOffsets(rowBuffer, packet, columnCount);
           }
           catch (PacketException ex)
           {
@@ -420,7 +420,7 @@ namespace SshTransport
 
         if (count == 0)
         {
-          OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
+          OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
           state = 1;
 
@@ -453,7 +453,7 @@ namespace SshTransport
           ErrorPacket error = new ErrorPacket();
           try
           {
-            error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
+            error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
             if (error.GetErrorCode() == 1053)
             {
               throw new ServerException("QueryResult", error.GetMessage());
@@ -580,7 +580,7 @@ namespace SshTransport
 
       CharsetSettings charset = column.GetCharsetSettings();
 
-      int dataType = PacketParser.l(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
+      int dataType = PacketParser.GetDataType(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
 
       int size = column.columnLength, precision, scale = 0;
 
@@ -691,7 +691,7 @@ namespace SshTransport
       }
 
       ParameterCollection<string> properties = new ParameterCollection<string>();
-      string systemType = PacketParser.S(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
+      string systemType = PacketParser.GetSystemTypeName(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
 
       properties.Add("SystemDataType");
       properties.Add(systemType);
@@ -932,7 +932,7 @@ namespace SshTransport
         {
           BinaryReaderBase reader = new ByteArrayReader(packet);
 
-          ColumnMetadata column = PacketParser.q(reader, encoding, false);
+          ColumnMetadata column = PacketParser.ReadColumnDefinition(reader, encoding, false);
 
           column.SetCharsetSettings(charsetMap.GetCharsetByCodePage(column.characterSet));
 

@@ -31,7 +31,7 @@ namespace SshTransport
 
 		private int timeout = 0;
 
-		private long maxPacketSize = PacketParser.k;
+		private long maxPacketSize = PacketParser.MaxQueuedPacketSize;
 
 		private int highWaterMark = defaultBufferBytes;
 

@@ -89,7 +89,7 @@ namespace SshTransport
 					}
 					else if (marker == 0xFF)
 					{
-						ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
+						ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
 						if (error.GetErrorCode() == 1053)
 						{
 							throw new ServerException("Statement", error.GetMessage());
@@ -144,12 +144,12 @@ namespace SshTransport
 				int marker = ProtocolHelper.ReadPacketMarker(response, response.Length);
 				if (marker == 0x00)
 				{
-					OkPacket ok = PacketParser.U(new ByteArrayReader(response), serverCapabilities, encoding);
+					OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(response), serverCapabilities, encoding);
 					updateCount = ok.GetAffectedRows();
 				}
 				else if (marker == 0xFF)
 				{
-					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), serverCapabilities, encoding);
+					ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), serverCapabilities, encoding);
 					exception = new SerializationException("Statement", error.GetMessage());
 				}
 
@@ -175,9 +175,9 @@ namespace SshTransport
 			{
 				MemoryBinaryWriter buf = new MemoryBinaryWriter();
 
-				PacketParser.j(buf, EncodeIdentifiers(sqlText), connection.GetResultEncoding());
+				PacketParser.WritePrepare(buf, EncodeIdentifiers(sqlText), connection.GetResultEncoding());
 
-				byte[] packet = PacketParser.X(buf.ToArray(), 0);
+				byte[] packet = PacketParser.FramePacket(buf.ToArray(), 0);
 
 				ResponsePackets buffer = packetLayer.SendRequest(packet, true);
 				if (buffer == null)
@@ -187,18 +187,18 @@ namespace SshTransport
 
 				byte[] response = buffer.ReadNext(true);
 
-				int fieldCount = PacketParser.f(response);
+				int fieldCount = PacketParser.GetFieldCount(response);
 
 				if (fieldCount == 0x00)
 				{
-					PrepareOkPacket header = PacketParser.G(new ByteArrayReader(response));
+					PrepareOkPacket header = PacketParser.ReadPrepareOkPacket(new ByteArrayReader(response));
 					result.SetPosition(header.GetStatementId());
 					result.Reset(connection, buffer);
 					result.LoadColumnSets(header.GetParameterCount(), header.GetColumnCount());
 				}
 				else if (fieldCount == 0xFF)
 				{
-					ErrorPacket error = PacketParser.T(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
+					ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
 					throw new SerializationException("Statement", error.ToDisplayString());
 				}
 			}
@@ -218,9 +218,9 @@ namespace SshTransport
 				{
 					BinaryWriterBase buf = new MemoryBinaryWriter();
 
-					PacketParser.O(buf, stmtId);
+					PacketParser.WriteCloseStatement(buf, stmtId);
 
-					byte[] packet = PacketParser.X(buf.ToArray(), 0);
+					byte[] packet = PacketParser.FramePacket(buf.ToArray(), 0);
 					packetLayer.SendRequest(packet, false);
 				}
 			}

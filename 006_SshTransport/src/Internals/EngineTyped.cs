@@ -65,7 +65,7 @@ namespace SshTransport
 		/// Payload of COM_STMT_EXECUTE (0x17) for a prepared statement: no cursor, one iteration,
 		/// the NULL bitmap, then every parameter sent as a string (type 253) with its text.
 		/// </summary>
-		public static void w(BinaryWriterBase writer, int statementId, QueryParameterCollection parameters, Encoding encoding)
+		public static void WriteExecute(BinaryWriterBase writer, int statementId, QueryParameterCollection parameters, Encoding encoding)
 		{
 			int count = parameters == null ? 0 : parameters.Size();
 			writer.WriteByte(0x17);

@@ -13,7 +13,7 @@ namespace SshTransport
 		/// <summary>Largest packet the client accepts (max_allowed_packet can only lower it).</summary>
 		public static long MaxPacketSize = 1073741824L;
 		/// <summary>Largest packet the receiver queues, header included.</summary>
-		public static long k = 1073741824L + 4L;
+		public static long MaxQueuedPacketSize = MaxPacketSize + 4L;
 
 		public static string NativePasswordPlugin = "mysql_native_password";
 		public static string OldPasswordPlugin = "mysql_old_password";
@@ -26,10 +26,10 @@ namespace SshTransport
 		public static int GetPacketType(byte[] packet) { return 255 & packet[4]; }
 
 		/// <summary>Length of a whole packet.</summary>
-		public static int q(byte[] packet) { return packet.Length; }
+		public static int GetPacketLength(byte[] packet) { return packet.Length; }
 
 		/// <summary>First byte of the payload (the field count of a prepare or query reply).</summary>
-		public static int f(byte[] packet) { return ProtocolHelper.ReadPacketMarker(packet, packet.Length); }
+		public static int GetFieldCount(byte[] packet) { return ProtocolHelper.ReadPacketMarker(packet, packet.Length); }
 
 		private static long ReadLengthEncoded(BinaryReaderBase reader)
 		{
@@ -68,7 +68,7 @@ namespace SshTransport
 		/// <summary>
 		/// Error packet: FF, code, '#' and SQLSTATE, message.
 		/// </summary>
-		public static ErrorPacket T(BinaryReaderBase reader, int capabilities, Encoding encoding)
+		public static ErrorPacket ReadErrorPacket(BinaryReaderBase reader, int capabilities, Encoding encoding)
 		{
 			reader.Skip(4);
 			int marker = reader.ReadByte();
@@ -97,13 +97,8 @@ namespace SshTransport
 			return error;
 		}
 
-		public static ErrorPacket ReadErrorPacket(BinaryReaderBase reader, int capabilities, Encoding encoding)
-		{
-			return T(reader, capabilities, encoding);
-		}
-
 		/// <summary>OK packet: 00, affected rows, last insert id, status flags, warnings, info.</summary>
-		public static OkPacket U(BinaryReaderBase reader, int capabilities, Encoding encoding)
+		public static OkPacket ReadOkPacket(BinaryReaderBase reader, int capabilities, Encoding encoding)
 		{
 			reader.Skip(4);
 			reader.ReadByte();
@@ -129,7 +124,7 @@ namespace SshTransport
 		/// <summary>
 		/// Prepare-OK packet: 00, statement id, column count, parameter count, filler, warnings.
 		/// </summary>
-		public static PrepareOkPacket G(BinaryReaderBase reader)
+		public static PrepareOkPacket ReadPrepareOkPacket(BinaryReaderBase reader)
 		{
 			reader.Skip(4);
 			short marker = (short)reader.ReadByte();
@@ -150,7 +145,7 @@ namespace SshTransport
 		/// fixed part (character set, length, type, flags, decimals). The fields go to ColumnMetadata
 		/// so that each one holds what its name says.
 		/// </summary>
-		public static ColumnMetadata q(BinaryReaderBase reader, Encoding encoding, bool withDefault)
+		public static ColumnMetadata ReadColumnDefinition(BinaryReaderBase reader, Encoding encoding, bool withDefault)
 		{
 			reader.Skip(4);
 			string catalog = ReadLengthEncodedString(reader, encoding);
@@ -178,7 +173,7 @@ namespace SshTransport
 		/// Text-protocol row: one length-encoded value per column (FB is NULL). Records each value's
 		/// offset and size in the row buffer; a NULL gets size -1.
 		/// </summary>
-		public static void E(ParameterSet row, byte[] packet, int columnCount)
+		public static void ReadRowOffsets(ParameterSet row, byte[] packet, int columnCount)
 		{
 			int offset = 4;
 			for (int i = 0; i < columnCount; i++)
@@ -204,21 +199,21 @@ namespace SshTransport
 		}
 
 		/// <summary>Payload of COM_STMT_PREPARE (0x16) with the statement text.</summary>
-		public static void j(BinaryWriterBase writer, string sql, Encoding encoding)
+		public static void WritePrepare(BinaryWriterBase writer, string sql, Encoding encoding)
 		{
 			writer.WriteByte(0x16);
 			writer.WriteBytes(encoding.GetBytes(sql));
 		}
 
 		/// <summary>Payload of COM_STMT_CLOSE (0x19) for a statement id.</summary>
-		public static void O(BinaryWriterBase writer, int statementId)
+		public static void WriteCloseStatement(BinaryWriterBase writer, int statementId)
 		{
 			writer.WriteByte(0x19);
 			writer.WriteUInt32(statementId);
 		}
 
 		/// <summary>Frames a payload as one packet with the given sequence number.</summary>
-		public static byte[] X(byte[] payload, int sequence)
+		public static byte[] FramePacket(byte[] payload, int sequence)
 		{
 			byte[] packet = new byte[payload.Length + 4];
 			packet[0] = (byte)(255 & payload.Length);
@@ -233,7 +228,7 @@ namespace SshTransport
 		/// ColumnInfo data type of a MySQL column type; an unsigned integer gets the next wider
 		/// type so that its values fit.
 		/// </summary>
-		public static int l(int type, int length, bool unsigned, bool binary)
+		public static int GetDataType(int type, int length, bool unsigned, bool binary)
 		{
 			switch (type)
 			{
@@ -259,17 +254,17 @@ namespace SshTransport
 		/// ColumnInfo data type of a MySQL type code as ProtocolHelper.GetColumnTypeCode gives it
 		/// (unsigned types shifted by 500).
 		/// </summary>
-		public static int D(int type)
+		public static int GetDataTypeOfTypeCode(int type)
 		{
 			bool unsigned = type >= 500 && type < 600;
-			return l(unsigned ? type - 500 : type, 0, unsigned, false);
+			return GetDataType(unsigned ? type - 500 : type, 0, unsigned, false);
 		}
 
 		/// <summary>
 		/// MySQL type code of an INFORMATION_SCHEMA data type name, as GetColumnTypeCode maps it;
 		/// binary[0] is set for the binary and blob types.
 		/// </summary>
-		public static int V(string typeName, bool[] binary)
+		public static int GetTypeCode(string typeName, bool[] binary)
 		{
 			string name = (typeName ?? "").ToUpperInvariant();
 			binary[0] = name.Contains("BLOB") || name.Contains("BINARY");
@@ -277,9 +272,9 @@ namespace SshTransport
 		}
 
 		/// <summary>.NET type name of a MySQL column type.</summary>
-		public static string S(int type, int length, bool unsigned, bool binary)
+		public static string GetSystemTypeName(int type, int length, bool unsigned, bool binary)
 		{
-			switch (l(type, length, unsigned, binary))
+			switch (GetDataType(type, length, unsigned, binary))
 			{
 				case 1: return "System.Byte[]";
 				case 2: return "System.SByte";
