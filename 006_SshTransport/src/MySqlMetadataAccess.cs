@@ -353,7 +353,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		IResultSet result;
 		if (!check)
 		{
-			result = new ResultSetWrapper(new ParameterCollection<ColumnMeta>(), (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
+			result = new ResultSetWrapper(new ParameterCollection<MetadataRow>(), (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 		}
 		else
 		{
@@ -405,7 +405,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 			
 			object criteriaValue = statement.GetCriteria() == null ? null : statement.GetCriteria().Evaluate();
-			ParameterCollection<ColumnMeta> rows = null;
+			ParameterCollection<MetadataRow> rows = null;
 			// A WHERE clause that evaluates to false or null fetches nothing, and the result is
 			// empty. A query with no WHERE clause always fetches.
 			check = statement.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals((object)false));
@@ -463,7 +463,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 										{
 											string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
 											bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
-											rows = new ParameterCollection<ColumnMeta>();
+											rows = new ParameterCollection<MetadataRow>();
 											// The columns of the views of the name or pattern (none: of every view), not of the tables.
 											foreach (TableInfo view in connection.r(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
 										}
@@ -552,7 +552,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																	ParameterCollection<string> propertyNames = this.connection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.f(); index++)
 																	{
-																		ColumnMeta property = properties.K(index);
+																		MetadataRow property = properties.K(index);
 																		string propertyName = SecurityHelpers.mS(property.hu("PropertyName"));
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
@@ -672,27 +672,27 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			// A null row list becomes an empty one. This covers a recognized table that no branch
 			// produced rows for, and criteria that evaluated to false.
-			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<ColumnMeta>() : rows, (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
+			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<MetadataRow>() : rows, (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 			result = wrapper;
 		}
 		return result;
 	}
 
 	// Gets a metadata of the Catalogs as a list of rows.
-	private ParameterCollection<ColumnMeta> GetCatalogs(ParameterCollection<ColumnOverride> customColumns) {
+	private ParameterCollection<MetadataRow> GetCatalogs(ParameterCollection<ColumnOverride> customColumns) {
 		CatalogInfo[] catalogs = null;
 		try{
 			catalogs = connection.b();
 		}catch(System.Exception ex){
 			throw new SerializationException("GetSchemas", SecurityHelpers.RK(ex), ex);
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = catalogs != null;
 		if (check) {
 			CatalogInfo[] items = catalogs;
 			for (int index = 0; index < items.Length; index++) {
 				CatalogInfo catalog = items[index];
-				ColumnMeta row = RowFactory.y();
+				MetadataRow row = RowFactory.y();
 				row.oo("CatalogName", catalog.GetCatalogName());
 				check = customColumns != null;
 				if (check) {
@@ -712,31 +712,31 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				rows.Add(row);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the metadata of the Schemas.
-	private ParameterCollection<ColumnMeta> GetSchemas(string catalog) {
+	private ParameterCollection<MetadataRow> GetSchemas(string catalog) {
 		SchemaInfo[] schemas = null;
 		try{
 			schemas = connection.E(catalog);
 		}catch(System.Exception ex){
 			throw new SerializationException("GetCatalogs", SecurityHelpers.RK(ex), ex);
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = schemas != null;
 		if (check) {
 			SchemaInfo[] items = schemas;
 			for (int index = 0; index < items.Length; index++) {
 				SchemaInfo schema = items[index];
-				ColumnMeta row = RowFactory.y();
+				MetadataRow row = RowFactory.y();
 				row.oo("CatalogName", schema.GetCatalogName());
 				row.oo("SchemaName", schema.GetSchemaName());
 				rows.Add(row);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -758,7 +758,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of tables names available for a given table of a given schema.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetTables(string catalog, string schema, string tableName, string[] tableTypes, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetTables(string catalog, string schema, string tableName, string[] tableTypes, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableQueryOptions options = new TableQueryOptions();
 		options.p = connection.Qt(DbOptions.ExpandCatalogSchemas, true);
@@ -795,10 +795,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			tables.G(5, this.tableNamePattern, "TableName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < tables.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			TableInfo info = tables.D(index);
 			row.oo("CatalogName", info.GetCatalogName());
 			row.oo("SchemaName", info.GetSchemaName());
@@ -828,21 +828,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// <summary>
 	// Returns the identities of the rows affected by the last batch operation.
 	// </summary>
-	private ParameterCollection<ColumnMeta> GetIdentities()
+	private ParameterCollection<MetadataRow> GetIdentities()
 	{
 		TransactionBatch batch = connection.ss();
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		if (batch != null)
 		{
 			string keyColumn = FirstKeyColumnName(batch.U(), (IDataConnection)this.connection);
-			ParameterCollection<ColumnMeta> results = batch.V();
+			ParameterCollection<MetadataRow> results = batch.V();
 			string batchId = batch.H();
 			SqlParser batchQuery = batch.f();
 			string operation = "UNKNOWN";
@@ -882,13 +882,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = results != null;
 			if (check)
 			{
-				RowCursor<ColumnMeta> cursor = results.i();
+				RowCursor<MetadataRow> cursor = results.i();
 				try
 				{
 					while (cursor.MoveNext())
 					{
-						ColumnMeta resultRow = cursor.get_Current();
-						ColumnMeta row = RowFactory.y();
+						MetadataRow resultRow = cursor.get_Current();
+						MetadataRow row = RowFactory.y();
 						// Id is read from the table's first key column. When no key column is
 						// known, the result's own "Id" cell is used instead.
 						row.oo("Id", resultRow.hu(SecurityHelpers.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
@@ -948,7 +948,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
 					while (resultSet.Next())
 					{
-						ColumnMeta row = RowFactory.y();
+						MetadataRow row = RowFactory.y();
 						check = keyIndex > -1;
 						if (check)
 						{
@@ -1002,11 +1002,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of description of Index
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetIndexes(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetIndexes(string catalog, string schema, string tableName)
 	{
 		IndexInfoSet indexes = null;
 		indexes = connection.m(catalog, schema, tableName);
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
@@ -1019,7 +1019,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		for (int index = 0; index < indexes.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			IndexInfo info = indexes.n(index);
 			row.oo("CatalogName", info.GetCatalogName());
 			row.oo("SchemaName", info.GetSchemaName());
@@ -1033,7 +1033,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("Ordinal_Position", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1052,7 +1052,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of views names available for a given catalog and schema name.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableSet views = connection.r(catalog, schema, viewName);
 		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
@@ -1065,10 +1065,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			views.G(5, this.tableNamePattern, "TableName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < views.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			TableInfo info = views.D(index);
 			row.oo("CatalogName", info.GetCatalogName());
 			row.oo("SchemaName", info.GetSchemaName());
@@ -1099,7 +1099,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1118,7 +1118,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of tables and views available for a given catalog and schema name.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetTablesAndViews(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetTablesAndViews(string catalog, string schema, string tableName)
 	{
 		TableSet tables = connection.T(catalog, schema, tableName, false);
 		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
@@ -1137,7 +1137,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			tables.U();
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < tables.f(); index++)
 		{
 			// Values are added by position, so their order must match tablesViewsColumns exactly:
@@ -1218,7 +1218,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			RowProxy row = new RowProxy(new MetadataRowSource("", new RowValueSet(false, tablesViewsColumnIndex, values, (ObjectList2)null)), true);
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1240,7 +1240,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of columns names available for a given table of a given schema and data types.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetColumnRows(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetColumnRows(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
 		ColumnInfoSet columns = new ColumnInfoSet();
 		// keyType 2 or higher takes the key-aware column fetch. If a fetch fails, the error goes
@@ -1297,10 +1297,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		string pseudoColumns = connection.GetConnectionProperty("PseudoColumns");
 		var pseudoColumnRules = ColumnDefinitionFactory.c(pseudoColumns, tableName);
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			ColumnInfo column = columns.c(index);
 			bool isPseudoColumn = SecurityHelpers.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
 			// When IsPseudoColumn is requested, only pseudo columns are returned. Otherwise
@@ -1429,7 +1429,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1454,9 +1454,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The description available for a given table of a given schema and data types.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetKeyColumns(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetKeyColumns(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
-		ParameterCollection<ColumnMeta> result;
+		ParameterCollection<MetadataRow> result;
 		bool check = keyType == 4;
 		if (check)
 		{
@@ -1472,8 +1472,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			else
 			{
 				// Primary key rows come first and foreign key rows follow, in one list.
-				ParameterCollection<ColumnMeta> keys = this.GetPrimaryKeys(catalog, schema, tableName);
-				keys.K((ICollection<ColumnMeta>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
+				ParameterCollection<MetadataRow> keys = this.GetPrimaryKeys(catalog, schema, tableName);
+				keys.K((ICollection<MetadataRow>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
 				result = keys;
 			}
 		}
@@ -1481,7 +1481,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Returns the keycolumns metadata. Primary keys only
-	private ParameterCollection<ColumnMeta> GetPrimaryKeys(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetPrimaryKeys(string catalog, string schema, string tableName)
 	{
 		ColumnInfoSet columns = connection.X(catalog, schema, tableName);
 		ColumnInfoSet keys = new ColumnInfoSet();
@@ -1495,15 +1495,15 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				keys.f(column);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = FormatPrimaryKeys(keys.K());
+		ParameterCollection<MetadataRow> result = FormatPrimaryKeys(keys.K());
 		return result;
 	}
 
 	// Returns foreign keys metadata
-	private ParameterCollection<ColumnMeta> GetForeignKeys(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetForeignKeys(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
 		ForeignKeyInfo[] foreignKeys = new ForeignKeyInfo[0];
-		ParameterCollection<ColumnMeta> result;
+		ParameterCollection<MetadataRow> result;
 		bool isExport = keyType == 6;
 		if (isExport)
 		{
@@ -1528,7 +1528,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Gets a metadata of the Procedures as a list of rows.
-	private ParameterCollection<ColumnMeta> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
+	private ParameterCollection<MetadataRow> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
 		ProcedureSet procedures = connection.M(catalog, schema, procedureName, false);
 		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
@@ -1543,9 +1543,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (check) {
 			procedures.G(5, procedureType, "ProcedureType");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedures.f(); index++) {
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			SpInfo info = procedures.m(index);
 			row.oo("CatalogName", info.GetCatalogName());
 			row.oo("SchemaName", info.GetSchemaName());
@@ -1554,12 +1554,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("ProcedureType", info.GetProcedureType());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Gets a metadata of the SP parameters as a list of rows.
-	private ParameterCollection<ColumnMeta> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
+	private ParameterCollection<MetadataRow> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
 		ParameterCollection procedureParameters = connection.A(catalog, schema, procedureName);
 		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
@@ -1577,9 +1577,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (check) {
 			procedureParameters.G(5, parameterName, "ColumnName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedureParameters.f(); index++) {
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			SpParameterInfo info = procedureParameters.n(index);
 			row.oo("CatalogName", info.GetCatalogName());
 			row.oo("SchemaName", info.GetSchemaName());
@@ -1599,28 +1599,28 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("Ordinal", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the statistics of the executed queries.
-	private ParameterCollection<ColumnMeta> GetQueryStats(string connectionId, string id)
+	private ParameterCollection<MetadataRow> GetQueryStats(string connectionId, string id)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		QueryStatEntry[] stats = QueryStatSource.f(connectionId, id);
 		for (int index = 0; index < stats.Length; index++)
 		{
 			QueryStatEntry entry = stats[index];
 			rows.Add(ToQueryStatRow(entry));
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the metadata of the Replication Queries.
-	private ParameterCollection<ColumnMeta> GetSyncStatus(string query)
+	private ParameterCollection<MetadataRow> GetSyncStatus(string query)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		SqlReplicateStatement replicate = null;
 		bool check = SecurityHelpers.IsNullOrEmpty(query);
 		// An empty query lists the status of every replication. Otherwise the query is parsed as a
@@ -1633,7 +1633,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		status.O(replicate);
 		while (status.w())
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			row.oo("ReplicateId", status.j());
 			row.oo("Query", status.q());
 			row.oo("Source", status.S());
@@ -1662,21 +1662,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Formats the statistics of one query as a row.
-	private static ColumnMeta ToQueryStatRow(QueryStatEntry entry)
+	private static MetadataRow ToQueryStatRow(QueryStatEntry entry)
 	{
-		ColumnMeta row = RowFactory.y();
+		MetadataRow row = RowFactory.y();
 		row.oo("Id", entry.O);
 		row.oo("ConnectionId", entry.u);
 		row.oo("Sql", entry.bci);
 		row.oo("IsRunning", entry.bcj ? "true" : "false");
 		row.oo("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
 		row.oo("AffectedRows", "" + entry.I);
-		ColumnMeta result = row;
+		MetadataRow result = row;
 		return result;
 	}
 
@@ -2320,13 +2320,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Format of the given foreign key.
-	private ParameterCollection<ColumnMeta> FormatForeignKeys(ForeignKeyInfo[] foreignKeys, string foreignKeyType)
+	private ParameterCollection<MetadataRow> FormatForeignKeys(ForeignKeyInfo[] foreignKeys, string foreignKeyType)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < foreignKeys.Length; index++)
 		{
 			ForeignKeyInfo foreignKey = foreignKeys[index];
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			row.oo("CatalogName", foreignKey.GetFkCatalogName());
 			row.oo("SchemaName", foreignKey.GetFkSchemaName());
 			row.oo("TableName", foreignKey.GetFkTableName());
@@ -2346,18 +2346,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			row.oo("ForeignKeyType", foreignKeyType);
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Format of the given primary key.
-	private static ParameterCollection<ColumnMeta> FormatPrimaryKeys(ColumnInfo[] columns)
+	private static ParameterCollection<MetadataRow> FormatPrimaryKeys(ColumnInfo[] columns)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.Length; index++)
 		{
 			ColumnInfo column = columns[index];
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.y();
 			row.oo("CatalogName", column.GetCatalogName());
 			row.oo("SchemaName", column.GetSchemaName());
 			row.oo("TableName", column.GetTableName());
@@ -2372,20 +2372,20 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the rows whose column value matches the given value with the given operator.
-	private static ParameterCollection<ColumnMeta> FilterRows(string columnName, string operatorName, string value, ParameterCollection<ColumnMeta> rows)
+	private static ParameterCollection<MetadataRow> FilterRows(string columnName, string operatorName, string value, ParameterCollection<MetadataRow> rows)
 	{
-		ParameterCollection<ColumnMeta> matches = new ParameterCollection<ColumnMeta>();
-		RowCursor<ColumnMeta> cursor = rows.i();
+		ParameterCollection<MetadataRow> matches = new ParameterCollection<MetadataRow>();
+		RowCursor<MetadataRow> cursor = rows.i();
 		try
 		{
 			while (cursor.MoveNext())
 			{
-				ColumnMeta row = cursor.get_Current();
+				MetadataRow row = cursor.get_Current();
 				string cellValue = row.hu(columnName);
 				bool check = cellValue != null;
 				if (check)
@@ -2422,14 +2422,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				((IDisposable)cursor).Dispose();
 			}
 		}
-		ParameterCollection<ColumnMeta> result = matches;
+		ParameterCollection<MetadataRow> result = matches;
 		return result;
 	}
 
 	// Returns the sys_sqlinfo rows filtered by the given criteria.
-	private ParameterCollection<ColumnMeta> GetSqlInfo(SqlConditionNode criteria, DataConnectionHandle dataConnection)
+	private ParameterCollection<MetadataRow> GetSqlInfo(SqlConditionNode criteria, DataConnectionHandle dataConnection)
 	{
-		ParameterCollection<ColumnMeta> rows = BuildSqlInfo(dataConnection);
+		ParameterCollection<MetadataRow> rows = BuildSqlInfo(dataConnection);
 		bool check = criteria is SqlCriteria;
 		if (check)
 		{
@@ -2447,14 +2447,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the sys_options rows filtered by the given criteria.
-	private static ParameterCollection<ColumnMeta> GetOptions(SqlConditionNode criteria)
+	private static ParameterCollection<MetadataRow> GetOptions(SqlConditionNode criteria)
 	{
-		ParameterCollection<ColumnMeta> rows = GetOptionValues();
+		ParameterCollection<MetadataRow> rows = GetOptionValues();
 		bool check = criteria is SqlCriteria;
 		if (check)
 		{
@@ -2470,15 +2470,15 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the sys_information metadata.
-	private ParameterCollection<ColumnMeta> GetInformation()
+	private ParameterCollection<MetadataRow> GetInformation()
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
-		ColumnMeta row = RowFactory.y();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
+		MetadataRow row = RowFactory.y();
 		row.oo("Product", ProviderConfig.GetDefaultValue("Product"));
 		row.oo("Version", ProviderConfig.GetDefaultValue("Version"));
 		row.oo("Datasource", ProviderConfig.GetDefaultValue("Datasource"));
@@ -2490,14 +2490,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		row.oo("DataSyncVersion", ProviderConfig.GetDefaultValue("DataSyncVersion"));
 		row.oo("DataSyncCategory", ProviderConfig.GetDefaultValue("DataSyncCategory"));
 		rows.Add(row);
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the SQL capabilities of the data source.
-	private ParameterCollection<ColumnMeta> BuildSqlInfo(DataConnectionHandle dataConnection)
+	private ParameterCollection<MetadataRow> BuildSqlInfo(DataConnectionHandle dataConnection)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		string aggregates = "";
 		bool check = this.HasCapability("aggs");
 		if (check)
@@ -2603,14 +2603,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 		rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)connection.GetDbOption(DbOptions.PreferredCacheOptions)));
 		rows.Add(CreateSqlInfoRow("ENABLE_EF_ADVANCED_QUERY", MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the option values.
-	private static ParameterCollection<ColumnMeta> GetOptionValues()
+	private static ParameterCollection<MetadataRow> GetOptionValues()
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		Array options = System.Enum.GetValues(typeof(DbOptions));
 		bool check = options != null;
 		if (check)
@@ -2651,7 +2651,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -2766,22 +2766,22 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Formats given feature.
-	private static ColumnMeta CreateSqlInfoRow(string name, string value)
+	private static MetadataRow CreateSqlInfoRow(string name, string value)
 	{
-		ColumnMeta row = RowFactory.y();
+		MetadataRow row = RowFactory.y();
 		row.oo("NAME", name);
 		row.oo("VALUE", value);
-		ColumnMeta result = row;
+		MetadataRow result = row;
 		return result;
 	}
 
 	// Formats given option.
-	private static ColumnMeta CreateOptionRow(string name, string value)
+	private static MetadataRow CreateOptionRow(string name, string value)
 	{
-		ColumnMeta row = RowFactory.y();
+		MetadataRow row = RowFactory.y();
 		row.oo("Name", name);
 		row.oo("Value", value);
-		ColumnMeta result = row;
+		MetadataRow result = row;
 		return result;
 	}
 

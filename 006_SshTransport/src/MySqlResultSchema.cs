@@ -21,7 +21,7 @@ namespace SshTransport
     { }
 
     public MySqlResultSchema(int segKeyId, ColumnInfoSet schema, String databaseName)
-      : base((ParameterCollection<ColumnMeta>)null, segKeyId)
+      : base((ParameterCollection<MetadataRow>)null, segKeyId)
     {
       this.segmentKeyId = segKeyId;
 

@@ -203,11 +203,11 @@ namespace SshTransport
 	internal sealed class TransactionBatch
 	{
 		private readonly SqlTable table;
-		private readonly ParameterCollection<ColumnMeta> results;
+		private readonly ParameterCollection<MetadataRow> results;
 		private readonly string batchId;
 		private readonly SqlParser query;
 
-		public TransactionBatch(SqlTable table, ParameterCollection<ColumnMeta> results, string batchId, SqlParser query)
+		public TransactionBatch(SqlTable table, ParameterCollection<MetadataRow> results, string batchId, SqlParser query)
 		{
 			this.table = table;
 			this.results = results;
@@ -216,7 +216,7 @@ namespace SshTransport
 		}
 
 		public SqlTable U() { return table; }
-		public ParameterCollection<ColumnMeta> V() { return results; }
+		public ParameterCollection<MetadataRow> V() { return results; }
 		public string H() { return batchId; }
 		public SqlParser f() { return query; }
 	}
@@ -267,7 +267,7 @@ namespace SshTransport
 	/// <summary>Makes a row of a metadata table.</summary>
 	internal static class RowFactory
 	{
-		public static ColumnMeta y() { return new ColumnMeta(); }
+		public static MetadataRow y() { return new MetadataRow(); }
 	}
 
 	/// <summary>The values of a row by place, with the map from lower-case column name to place.</summary>
@@ -297,7 +297,7 @@ namespace SshTransport
 	}
 
 	/// <summary>A row of a metadata table made from values by place (sys_tablesviews).</summary>
-	internal sealed class RowProxy : ColumnMeta
+	internal sealed class RowProxy : MetadataRow
 	{
 		public RowProxy(MetadataRowSource source, bool readOnly)
 		{
@@ -529,7 +529,7 @@ namespace SshTransport
 	{
 		private readonly ColumnInfo[] columns;
 
-		public ResultSetWrapper(ParameterCollection<ColumnMeta> rows, EvdeFen.Sql.SqlStatement statement, DataConnectionHandle connection, ResultSetContext context) : base(rows, -1)
+		public ResultSetWrapper(ParameterCollection<MetadataRow> rows, EvdeFen.Sql.SqlStatement statement, DataConnectionHandle connection, ResultSetContext context) : base(rows, -1)
 		{
 			SqlQueryStatement select = (SqlQueryStatement)statement;
 			ColumnInfoSet all = new ColumnInfoSet(new MySqlMetadataAccess(connection).GetColumns(null, null, select.GetTableName()));

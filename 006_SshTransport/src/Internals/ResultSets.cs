@@ -11,13 +11,13 @@ namespace SshTransport
 	/// </summary>
 	internal class ResultSetBase : IResultSet
 	{
-		private readonly ParameterCollection<ColumnMeta> rows;
+		private readonly ParameterCollection<MetadataRow> rows;
 		private readonly int rowsAffected;
 		private int current = -1;
 
-		public ResultSetBase(ParameterCollection<ColumnMeta> rows, int rowsAffected)
+		public ResultSetBase(ParameterCollection<MetadataRow> rows, int rowsAffected)
 		{
-			this.rows = rows ?? new ParameterCollection<ColumnMeta>();
+			this.rows = rows ?? new ParameterCollection<MetadataRow>();
 			this.rowsAffected = rowsAffected;
 		}
 

@@ -6,7 +6,7 @@ namespace SshTransport
 	/// <summary>
 	/// One row of a provider-made result: values by column name; hu reads a value, oo sets one.
 	/// </summary>
-	internal class ColumnMeta
+	internal class MetadataRow
 	{
 		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
@@ -35,13 +35,13 @@ namespace SshTransport
 	{
 		public static readonly string[] Fields = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
 
-		private readonly List<ColumnMeta> rows = new List<ColumnMeta>();
+		private readonly List<MetadataRow> rows = new List<MetadataRow>();
 
 		public ConnectionPropertyList(string[] records)
 		{
 			for (int start = 0; start + Fields.Length <= records.Length; start += Fields.Length)
 			{
-				ColumnMeta row = new ColumnMeta();
+				MetadataRow row = new MetadataRow();
 				for (int i = 0; i < Fields.Length; i++)
 				{
 					row.oo(Fields[i], Fields[i] == "Required" ? (object)SecurityHelpers.ParseBool(records[start + i], false) : records[start + i]);
@@ -51,7 +51,7 @@ namespace SshTransport
 		}
 
 		public int f() { return rows.Count; }
-		public ColumnMeta K(int index) { return rows[index]; }
+		public MetadataRow K(int index) { return rows[index]; }
 
 		/// <summary>The fields of a record, in order (P takes a record under them).</summary>
 		public static readonly string[] u = Fields;
@@ -59,7 +59,7 @@ namespace SshTransport
 		/// <summary>Adds a record of values under the fields.</summary>
 		public void P(string[] record, string[] fields)
 		{
-			ColumnMeta row = new ColumnMeta();
+			MetadataRow row = new MetadataRow();
 			for (int i = 0; i < fields.Length && i < record.Length; i++) row.oo(fields[i], record[i]);
 			rows.Add(row);
 		}
@@ -68,9 +68,9 @@ namespace SshTransport
 		public void U() { rows.TrimExcess(); }
 
 		/// <summary>The rows, as the metadata tables list them.</summary>
-		public ParameterCollection<ColumnMeta> X()
+		public ParameterCollection<MetadataRow> X()
 		{
-			ParameterCollection<ColumnMeta> result = new ParameterCollection<ColumnMeta>();
+			ParameterCollection<MetadataRow> result = new ParameterCollection<MetadataRow>();
 			result.AddRange(rows);
 			return result;
 		}
