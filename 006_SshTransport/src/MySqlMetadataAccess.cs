@@ -553,7 +553,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																	for (int index = 0; index < properties.f(); index++)
 																	{
 																		MetadataRow property = properties.K(index);
-																		string propertyName = SecurityHelpers.mS(property.hu("PropertyName"));
+																		string propertyName = SecurityHelpers.mS(property.GetText("PropertyName"));
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
 																		// filled in.
@@ -563,7 +563,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			check = propertyNames.Contains(propertyName);
 																			if (check)
 																			{
-																				properties.K(index).oo("Value", this.connection.GetConnectionProperty(propertyName));
+																				properties.K(index).SetValue("Value", this.connection.GetConnectionProperty(propertyName));
 																			}
 																		}
 																	}
@@ -692,15 +692,15 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			CatalogInfo[] items = catalogs;
 			for (int index = 0; index < items.Length; index++) {
 				CatalogInfo catalog = items[index];
-				MetadataRow row = RowFactory.y();
-				row.oo("CatalogName", catalog.GetCatalogName());
+				MetadataRow row = RowFactory.Create();
+				row.SetValue("CatalogName", catalog.GetCatalogName());
 				check = customColumns != null;
 				if (check) {
 					RowCursor<ColumnOverride> cursor = customColumns.i();
 					try {
 						while (cursor.MoveNext()) {
 							ColumnOverride custom = cursor.get_Current();
-							row.oo(custom.Name, catalog.GetExtraInfo(custom.Value));
+							row.SetValue(custom.Name, catalog.GetExtraInfo(custom.Value));
 						}
 					} finally {
 						check = cursor == null;
@@ -730,9 +730,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			SchemaInfo[] items = schemas;
 			for (int index = 0; index < items.Length; index++) {
 				SchemaInfo schema = items[index];
-				MetadataRow row = RowFactory.y();
-				row.oo("CatalogName", schema.GetCatalogName());
-				row.oo("SchemaName", schema.GetSchemaName());
+				MetadataRow row = RowFactory.Create();
+				row.SetValue("CatalogName", schema.GetCatalogName());
+				row.SetValue("SchemaName", schema.GetSchemaName());
 				rows.Add(row);
 			}
 		}
@@ -798,13 +798,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < tables.f(); index++)
 		{
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			TableInfo info = tables.D(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("TableType", info.GetTableType());
-			row.oo("Description", info.GetRemark());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("TableType", info.GetTableType());
+			row.SetValue("Description", info.GetRemark());
 			check = customColumns != null;
 			if (check)
 			{
@@ -814,7 +814,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, info.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, info.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -888,26 +888,26 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						MetadataRow resultRow = cursor.get_Current();
-						MetadataRow row = RowFactory.y();
+						MetadataRow row = RowFactory.Create();
 						// Id is read from the table's first key column. When no key column is
 						// known, the result's own "Id" cell is used instead.
-						row.oo("Id", resultRow.hu(SecurityHelpers.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
-						row.oo("Batch", batchId);
-						row.oo("Operation", operation);
+						row.SetValue("Id", resultRow.GetText(SecurityHelpers.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+						row.SetValue("Batch", batchId);
+						row.SetValue("Operation", operation);
 						// A row that does not report Success as true is treated as failed. A
 						// Message is only written when an error message exists.
-						check = SecurityHelpers.ParseBool(resultRow.hu("Success"), false);
+						check = SecurityHelpers.ParseBool(resultRow.GetText("Success"), false);
 						if (!check)
 						{
-							string errorMessage = resultRow.hu("ErrorMessage");
-							string statusCode = resultRow.hu("ErrorStatusCode");
+							string errorMessage = resultRow.GetText("ErrorMessage");
+							string statusCode = resultRow.GetText("ErrorStatusCode");
 							check = SecurityHelpers.IsNullOrEmpty(errorMessage);
 							if (!check)
 							{
 								// The message is "status:message", for example "404:Not found". It
 								// is plain "FAILED" when no status code came back.
 								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
-								row.oo("Message", message);
+								row.SetValue("Message", message);
 							}
 						}
 						rows.Add(row);
@@ -948,14 +948,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
 					while (resultSet.Next())
 					{
-						MetadataRow row = RowFactory.y();
+						MetadataRow row = RowFactory.Create();
 						check = keyIndex > -1;
 						if (check)
 						{
-							row.oo("Id", (string)resultSet.GetValue(keyIndex, 16));
+							row.SetValue("Id", (string)resultSet.GetValue(keyIndex, 16));
 						}
-						row.oo("Batch", batchId);
-						row.oo("Operation", operation);
+						row.SetValue("Batch", batchId);
+						row.SetValue("Operation", operation);
 						check = (bool)resultSet.GetValue(successIndex, 3);
 						if (!check)
 						{
@@ -965,7 +965,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 							if (!check)
 							{
 								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
-								row.oo("Message", message);
+								row.SetValue("Message", message);
 							}
 						}
 						rows.Add(row);
@@ -1019,18 +1019,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		for (int index = 0; index < indexes.f(); index++)
 		{
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			IndexInfo info = indexes.n(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("IndexName", info.GetIndexName());
-			row.oo("ColumnName", info.GetColumnName());
-			row.oo("IsUnique", "" + info.GetIsUnique());
-			row.oo("IsPrimary", "" + info.GetIsprimary());
-			row.oo("Type", "" + info.GetType());
-			row.oo("SortOrder", info.GetSortOrder());
-			row.oo("Ordinal_Position", "" + info.GetOrdinal());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("IndexName", info.GetIndexName());
+			row.SetValue("ColumnName", info.GetColumnName());
+			row.SetValue("IsUnique", "" + info.GetIsUnique());
+			row.SetValue("IsPrimary", "" + info.GetIsprimary());
+			row.SetValue("Type", "" + info.GetType());
+			row.SetValue("SortOrder", info.GetSortOrder());
+			row.SetValue("Ordinal_Position", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
 		ParameterCollection<MetadataRow> result = rows;
@@ -1068,14 +1068,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < views.f(); index++)
 		{
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			TableInfo info = views.D(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("TableType", info.GetTableType());
-			row.oo("Description", info.GetRemark());
-			row.oo("IsUpdateable", GetIsUpdateable(info, "VIEW"));
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("TableType", info.GetTableType());
+			row.SetValue("Description", info.GetRemark());
+			row.SetValue("IsUpdateable", GetIsUpdateable(info, "VIEW"));
 			check = customColumns != null;
 			if (check)
 			{
@@ -1085,7 +1085,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, info.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, info.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -1300,7 +1300,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.f(); index++)
 		{
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			ColumnInfo column = columns.c(index);
 			bool isPseudoColumn = SecurityHelpers.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
 			// When IsPseudoColumn is requested, only pseudo columns are returned. Otherwise
@@ -1345,12 +1345,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 
-			row.oo("CatalogName", column.GetCatalogName());
-			row.oo("SchemaName", column.GetSchemaName());
-			row.oo("TableName", column.GetTableName());
-			row.oo("ColumnName", column.GetColumnName());
+			row.SetValue("CatalogName", column.GetCatalogName());
+			row.SetValue("SchemaName", column.GetSchemaName());
+			row.SetValue("TableName", column.GetTableName());
+			row.SetValue("ColumnName", column.GetColumnName());
 			int dataType = column.GetDataType();
-			row.oo("DataType", "" + dataType);
+			row.SetValue("DataType", "" + dataType);
 			string dataTypeName = null;
 			check = this.dataTypeExtension != null;
 			if (check)
@@ -1364,39 +1364,39 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				dataTypeName = DataTypeNames.b(dataType);
 			}
-			row.oo("DataTypeName", dataTypeName);
+			row.SetValue("DataTypeName", dataTypeName);
 			// A size of -1 means unknown, and the cell is left unset. Scale and precision follow
 			// the same rule below.
 			check = column.GetColumnSize() > -1;
 			if (check)
 			{
-				row.oo("Length", "" + column.GetColumnSize());
+				row.SetValue("Length", "" + column.GetColumnSize());
 			}
 			check = column.GetScale() > -1;
 			if (check)
 			{
-				row.oo("NumericScale", "" + column.GetScale());
+				row.SetValue("NumericScale", "" + column.GetScale());
 			}
-			row.oo("IsNullable", "" + column.GetIsNullable());
-			row.oo("Description", column.GetDescription());
-			row.oo("Ordinal", "" + column.GetOrdinal());
-			row.oo("IsAutoIncrement", "" + column.GetIsAutoIncrement());
-			row.oo("IsGeneratedColumn", "" + column.GetIsDbGenerated());
-			row.oo("IsOwnedByDb", "" + column.GetIsOwnedByDB());
-			row.oo("IsReadOnly", "" + column.GetIsReadonly());
-			row.oo("IsKey", "" + column.GetIsKey());
+			row.SetValue("IsNullable", "" + column.GetIsNullable());
+			row.SetValue("Description", column.GetDescription());
+			row.SetValue("Ordinal", "" + column.GetOrdinal());
+			row.SetValue("IsAutoIncrement", "" + column.GetIsAutoIncrement());
+			row.SetValue("IsGeneratedColumn", "" + column.GetIsDbGenerated());
+			row.SetValue("IsOwnedByDb", "" + column.GetIsOwnedByDB());
+			row.SetValue("IsReadOnly", "" + column.GetIsReadonly());
+			row.SetValue("IsKey", "" + column.GetIsKey());
 			check = column.GetIsKey();
 			if (check)
 			{
-				row.oo("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
+				row.SetValue("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
 			}
 			bool isArray = SecurityHelpers.ParseBool(column.GetExtraInfo("IsArray"), false);
-			row.oo("IsArray", isArray ? "true" : "false");
-			row.oo("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+			row.SetValue("IsArray", isArray ? "true" : "false");
+			row.SetValue("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 			check = column.GetPrecision() > -1;
 			if (check)
 			{
-				row.oo("NumericPrecision", "" + column.GetPrecision());
+				row.SetValue("NumericPrecision", "" + column.GetPrecision());
 			}
 			check = customColumns != null;
 			if (check)
@@ -1407,7 +1407,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, column.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, column.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -1419,13 +1419,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					}
 				}
 			}
-			row.oo("IsHidden", "" + column.GetIsHidden());
+			row.SetValue("IsHidden", "" + column.GetIsHidden());
 			// In key-only mode, IsKey is overwritten with true after the general value set above.
 			check = keyType == 3;
 			if (check)
 			{
-				row.oo("IsKey", "true");
-				row.oo("IsForeignKey", "false");
+				row.SetValue("IsKey", "true");
+				row.SetValue("IsForeignKey", "false");
 			}
 			rows.Add(row);
 		}
@@ -1545,13 +1545,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedures.f(); index++) {
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			SpInfo info = procedures.m(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("ProcedureName", info.GetProcedureName());
-			row.oo("Description", info.GetDescription());
-			row.oo("ProcedureType", info.GetProcedureType());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("ProcedureName", info.GetProcedureName());
+			row.SetValue("Description", info.GetDescription());
+			row.SetValue("ProcedureType", info.GetProcedureType());
 			rows.Add(row);
 		}
 		ParameterCollection<MetadataRow> result = rows;
@@ -1579,24 +1579,24 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedureParameters.f(); index++) {
-			MetadataRow row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			SpParameterInfo info = procedureParameters.n(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("ProcedureName", info.GetProcedureName());
-			row.oo("ColumnName", info.GetParameterName());
-			row.oo("Direction", "" + info.GetParamType());
-			row.oo("DataType", "" + info.GetDataType());
-			row.oo("DataTypeName", info.GetDataTypeName());
-			row.oo("NumericPrecision", "" + info.GetPrecision());
-			row.oo("Length", "" + info.GetColumnSize());
-			row.oo("NumbericScale", "" + info.GetScale());
-			row.oo("IsNullable", "" + info.GetIsNullable());
-			row.oo("IsRequired", "" + info.GetIsRequired());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("ProcedureName", info.GetProcedureName());
+			row.SetValue("ColumnName", info.GetParameterName());
+			row.SetValue("Direction", "" + info.GetParamType());
+			row.SetValue("DataType", "" + info.GetDataType());
+			row.SetValue("DataTypeName", info.GetDataTypeName());
+			row.SetValue("NumericPrecision", "" + info.GetPrecision());
+			row.SetValue("Length", "" + info.GetColumnSize());
+			row.SetValue("NumbericScale", "" + info.GetScale());
+			row.SetValue("IsNullable", "" + info.GetIsNullable());
+			row.SetValue("IsRequired", "" + info.GetIsRequired());
 			bool isArray = SecurityHelpers.ParseBool(info.GetExtraInfo("IsArray"), false);
-			row.oo("IsArray", isArray ? "true" : "false");
-			row.oo("Description", info.GetDescription());
-			row.oo("Ordinal", "" + info.GetOrdinal());
+			row.SetValue("IsArray", isArray ? "true" : "false");
+			row.SetValue("Description", info.GetDescription());
+			row.SetValue("Ordinal", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
 		ParameterCollection<MetadataRow> result = rows;
@@ -1633,32 +1633,32 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		status.O(replicate);
 		while (status.w())
 		{
-			MetadataRow row = RowFactory.y();
-			row.oo("ReplicateId", status.j());
-			row.oo("Query", status.q());
-			row.oo("Source", status.S());
-			row.oo("Destination", status.D());
-			row.oo("Other", status.m());
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("ReplicateId", status.j());
+			row.SetValue("Query", status.q());
+			row.SetValue("Source", status.S());
+			row.SetValue("Destination", status.D());
+			row.SetValue("Other", status.m());
 			check = status.G() != null;
 			if (check)
 			{
-				row.oo("LastModTime", status.G().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastModTime", status.G().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
 			check = status.f() != null;
 			if (check)
 			{
-				row.oo("LastRunTime", status.f().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastRunTime", status.f().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
-			row.oo("AffectedRows", "" + status.c());
+			row.SetValue("AffectedRows", "" + status.c());
 			check = status.O() != null;
 			if (check)
 			{
-				row.oo("Info", status.O());
+				row.SetValue("Info", status.O());
 			}
 			check = status.r() != null;
 			if (check)
 			{
-				row.oo("Status", status.r());
+				row.SetValue("Status", status.r());
 			}
 			rows.Add(row);
 		}
@@ -1669,13 +1669,13 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Formats the statistics of one query as a row.
 	private static MetadataRow ToQueryStatRow(QueryStatEntry entry)
 	{
-		MetadataRow row = RowFactory.y();
-		row.oo("Id", entry.O);
-		row.oo("ConnectionId", entry.u);
-		row.oo("Sql", entry.bci);
-		row.oo("IsRunning", entry.bcj ? "true" : "false");
-		row.oo("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
-		row.oo("AffectedRows", "" + entry.I);
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Id", entry.O);
+		row.SetValue("ConnectionId", entry.u);
+		row.SetValue("Sql", entry.bci);
+		row.SetValue("IsRunning", entry.bcj ? "true" : "false");
+		row.SetValue("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
+		row.SetValue("AffectedRows", "" + entry.I);
 		MetadataRow result = row;
 		return result;
 	}
@@ -2326,24 +2326,24 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		for (int index = 0; index < foreignKeys.Length; index++)
 		{
 			ForeignKeyInfo foreignKey = foreignKeys[index];
-			MetadataRow row = RowFactory.y();
-			row.oo("CatalogName", foreignKey.GetFkCatalogName());
-			row.oo("SchemaName", foreignKey.GetFkSchemaName());
-			row.oo("TableName", foreignKey.GetFkTableName());
-			row.oo("ColumnName", foreignKey.GetFkColumnName());
-			row.oo("IsKey", "false");
-			row.oo("IsForeignKey", "true");
-			row.oo("PrimaryKeyName", foreignKey.GetPkName());
-			row.oo("ForeignKeyName", foreignKey.GetFkName());
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("CatalogName", foreignKey.GetFkCatalogName());
+			row.SetValue("SchemaName", foreignKey.GetFkSchemaName());
+			row.SetValue("TableName", foreignKey.GetFkTableName());
+			row.SetValue("ColumnName", foreignKey.GetFkColumnName());
+			row.SetValue("IsKey", "false");
+			row.SetValue("IsForeignKey", "true");
+			row.SetValue("PrimaryKeyName", foreignKey.GetPkName());
+			row.SetValue("ForeignKeyName", foreignKey.GetFkName());
 			string referencedCatalog = foreignKey.GetPkCatalogName();
 			// A missing referenced catalog or schema falls back to the connection's own catalog or
 			// schema.
-			row.oo("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
+			row.SetValue("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
 			string referencedSchema = foreignKey.GetPkSchemaName();
-			row.oo("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
-			row.oo("ReferencedTableName", foreignKey.GetPkTableName());
-			row.oo("ReferencedColumnName", foreignKey.GetPkColumnName());
-			row.oo("ForeignKeyType", foreignKeyType);
+			row.SetValue("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
+			row.SetValue("ReferencedTableName", foreignKey.GetPkTableName());
+			row.SetValue("ReferencedColumnName", foreignKey.GetPkColumnName());
+			row.SetValue("ForeignKeyType", foreignKeyType);
 			rows.Add(row);
 		}
 		ParameterCollection<MetadataRow> result = rows;
@@ -2357,18 +2357,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		for (int index = 0; index < columns.Length; index++)
 		{
 			ColumnInfo column = columns[index];
-			MetadataRow row = RowFactory.y();
-			row.oo("CatalogName", column.GetCatalogName());
-			row.oo("SchemaName", column.GetSchemaName());
-			row.oo("TableName", column.GetTableName());
-			row.oo("ColumnName", column.GetColumnName());
-			row.oo("IsKey", "true");
-			row.oo("IsForeignKey", "false");
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("CatalogName", column.GetCatalogName());
+			row.SetValue("SchemaName", column.GetSchemaName());
+			row.SetValue("TableName", column.GetTableName());
+			row.SetValue("ColumnName", column.GetColumnName());
+			row.SetValue("IsKey", "true");
+			row.SetValue("IsForeignKey", "false");
 			string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
 			bool isEmpty = SecurityHelpers.IsNullOrEmpty(primaryKeyName);
 			if (!isEmpty)
 			{
-				row.oo("PrimaryKeyName", primaryKeyName);
+				row.SetValue("PrimaryKeyName", primaryKeyName);
 			}
 			rows.Add(row);
 		}
@@ -2386,7 +2386,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			while (cursor.MoveNext())
 			{
 				MetadataRow row = cursor.get_Current();
-				string cellValue = row.hu(columnName);
+				string cellValue = row.GetText(columnName);
 				bool check = cellValue != null;
 				if (check)
 				{
@@ -2478,17 +2478,17 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetInformation()
 	{
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		MetadataRow row = RowFactory.y();
-		row.oo("Product", ProviderConfig.GetDefaultValue("Product"));
-		row.oo("Version", ProviderConfig.GetDefaultValue("Version"));
-		row.oo("Datasource", ProviderConfig.GetDefaultValue("Datasource"));
-		row.oo("NodeId", ProviderConfig.GetDefaultValue("NodeId"));
-		row.oo("HelpURL", ProviderConfig.GetDefaultValue("HelpURL"));
-		row.oo("License", ProviderConfig.GetDefaultValue("License"));
-		row.oo("Location", ProviderConfig.GetDefaultValue("Location"));
-		row.oo("Environment", ProviderConfig.GetDefaultValue("Environment"));
-		row.oo("DataSyncVersion", ProviderConfig.GetDefaultValue("DataSyncVersion"));
-		row.oo("DataSyncCategory", ProviderConfig.GetDefaultValue("DataSyncCategory"));
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Product", ProviderConfig.GetDefaultValue("Product"));
+		row.SetValue("Version", ProviderConfig.GetDefaultValue("Version"));
+		row.SetValue("Datasource", ProviderConfig.GetDefaultValue("Datasource"));
+		row.SetValue("NodeId", ProviderConfig.GetDefaultValue("NodeId"));
+		row.SetValue("HelpURL", ProviderConfig.GetDefaultValue("HelpURL"));
+		row.SetValue("License", ProviderConfig.GetDefaultValue("License"));
+		row.SetValue("Location", ProviderConfig.GetDefaultValue("Location"));
+		row.SetValue("Environment", ProviderConfig.GetDefaultValue("Environment"));
+		row.SetValue("DataSyncVersion", ProviderConfig.GetDefaultValue("DataSyncVersion"));
+		row.SetValue("DataSyncCategory", ProviderConfig.GetDefaultValue("DataSyncCategory"));
 		rows.Add(row);
 		ParameterCollection<MetadataRow> result = rows;
 		return result;
@@ -2768,9 +2768,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Formats given feature.
 	private static MetadataRow CreateSqlInfoRow(string name, string value)
 	{
-		MetadataRow row = RowFactory.y();
-		row.oo("NAME", name);
-		row.oo("VALUE", value);
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("NAME", name);
+		row.SetValue("VALUE", value);
 		MetadataRow result = row;
 		return result;
 	}
@@ -2778,9 +2778,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Formats given option.
 	private static MetadataRow CreateOptionRow(string name, string value)
 	{
-		MetadataRow row = RowFactory.y();
-		row.oo("Name", name);
-		row.oo("Value", value);
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Name", name);
+		row.SetValue("Value", value);
 		MetadataRow result = row;
 		return result;
 	}

@@ -267,7 +267,7 @@ namespace SshTransport
 	/// <summary>Makes a row of a metadata table.</summary>
 	internal static class RowFactory
 	{
-		public static MetadataRow y() { return new MetadataRow(); }
+		public static MetadataRow Create() { return new MetadataRow(); }
 	}
 
 	/// <summary>The values of a row by place, with the map from lower-case column name to place.</summary>
@@ -304,7 +304,7 @@ namespace SshTransport
 			foreach (System.Collections.DictionaryEntry entry in source.Values.Map)
 			{
 				int place = Convert.ToInt32(entry.Value, CultureInfo.InvariantCulture);
-				if (place < source.Values.Values.Count) oo(source.Prefix + entry.Key, source.Values.Values[place]);
+				if (place < source.Values.Values.Count) SetValue(source.Prefix + entry.Key, source.Values.Values[place]);
 			}
 		}
 	}

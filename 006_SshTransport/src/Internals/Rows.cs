@@ -4,14 +4,14 @@ using System.Collections.Generic;
 namespace SshTransport
 {
 	/// <summary>
-	/// One row of a provider-made result: values by column name; hu reads a value, oo sets one.
+	/// One row of a provider-made result: values by column name; GetText reads a value as text, SetValue sets one.
 	/// </summary>
 	internal class MetadataRow
 	{
 		private readonly Dictionary<string, object> values = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 
 		/// <summary>A value as text.</summary>
-		public string hu(string name)
+		public string GetText(string name)
 		{
 			object value = Value(name);
 			return value == null ? null : value as string ?? Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture);
@@ -23,7 +23,7 @@ namespace SshTransport
 			return values.TryGetValue(name, out value) ? value : null;
 		}
 
-		public void oo(string name, object value) { values[name] = value; }
+		public void SetValue(string name, object value) { values[name] = value; }
 	}
 
 	/// <summary>
@@ -44,7 +44,7 @@ namespace SshTransport
 				MetadataRow row = new MetadataRow();
 				for (int i = 0; i < Fields.Length; i++)
 				{
-					row.oo(Fields[i], Fields[i] == "Required" ? (object)SecurityHelpers.ParseBool(records[start + i], false) : records[start + i]);
+					row.SetValue(Fields[i], Fields[i] == "Required" ? (object)SecurityHelpers.ParseBool(records[start + i], false) : records[start + i]);
 				}
 				rows.Add(row);
 			}
@@ -60,7 +60,7 @@ namespace SshTransport
 		public void P(string[] record, string[] fields)
 		{
 			MetadataRow row = new MetadataRow();
-			for (int i = 0; i < fields.Length && i < record.Length; i++) row.oo(fields[i], record[i]);
+			for (int i = 0; i < fields.Length && i < record.Length; i++) row.SetValue(fields[i], record[i]);
 			rows.Add(row);
 		}
 
