@@ -1296,7 +1296,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			columns.G(5, this.columnNamePattern, "ColumnName");
 		}
 		string pseudoColumns = connection.GetConnectionProperty("PseudoColumns");
-		var pseudoColumnRules = ColumnDefinitionFactory.c(pseudoColumns, tableName);
+		var pseudoColumnRules = ColumnDefinitionFactory.GetPseudoColumns(pseudoColumns, tableName);
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.f(); index++)
 		{
@@ -1317,7 +1317,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				check = !isPseudoColumn || ColumnDefinitionFactory.D(pseudoColumnRules, column.GetColumnName());
+				check = !isPseudoColumn || ColumnDefinitionFactory.NamesColumn(pseudoColumnRules, column.GetColumnName());
 				if (!check)
 				{
 					continue;
@@ -1693,7 +1693,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				catalogsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				catalogsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				catalogsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				EnsureCustomCatalogs();
 				isMissing = customCatalogs != null;
 				if (isMissing)
@@ -1704,7 +1704,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							catalogsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_catalogs", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							catalogsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_catalogs", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1733,8 +1733,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				schemasColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				schemasColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				schemasColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				schemasColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				schemasColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(schemasColumns.T(typeof(ColumnInfo)));
@@ -1751,12 +1751,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				tablesViewsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 				// The merged list holds the sys_tables customizations followed by the sys_views
 				// ones. GetTablesAndViews appends its values in this same order, so the two must
 				// change together.
@@ -1770,7 +1770,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1806,11 +1806,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				tablesColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
 				EnsureCustomTables();
 				isMissing = customTables != null;
 				if (isMissing)
@@ -1821,7 +1821,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1849,12 +1849,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				viewsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 				EnsureCustomViews();
 				isMissing = customViews != null;
 				if (isMissing)
@@ -1865,7 +1865,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1893,16 +1893,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				informationColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(informationColumns.T(typeof(ColumnInfo)));
@@ -1947,28 +1947,28 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static void AddColumnsMetadata(ParameterCollection<ColumnInfo> table, string catalog, string schema, string tableName, ParameterCollection<ColumnOverride> customColumns)
 	{
 		int ordinal = 0;
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 		NameMap extraInfo = new NameMap();
 		extraInfo.w("IsPseudoColumn", "true");
 		// This column carries the IsPseudoColumn extra info flag that GetColumnRows reads back.
-		table.Add(ColumnDefinitionFactory.I(catalog, schema, tableName, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
+		table.Add(ColumnDefinitionFactory.CreateWithExtraInfo(catalog, schema, tableName, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
 		bool check = customColumns != null;
 		if (check)
 		{
@@ -1978,7 +1978,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				while (cursor.MoveNext())
 				{
 					ColumnOverride custom = cursor.get_Current();
-					table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			finally
@@ -2002,10 +2002,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				identityColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(identityColumns.T(typeof(ColumnInfo)));
@@ -2022,16 +2022,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				indexesColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(indexesColumns.T(typeof(ColumnInfo)));
@@ -2048,11 +2048,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				proceduresColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(proceduresColumns.T(typeof(ColumnInfo)));
@@ -2069,21 +2069,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				procedureParametersColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(procedureParametersColumns.T(typeof(ColumnInfo)));
@@ -2100,18 +2100,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				keyColumnsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(keyColumnsColumns.T(typeof(ColumnInfo)));
@@ -2128,18 +2128,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				foreignKeysColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(foreignKeysColumns.T(typeof(ColumnInfo)));
@@ -2156,16 +2156,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				connectionPropsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(connectionPropsColumns.T(typeof(ColumnInfo)));
@@ -2182,8 +2182,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				sqlInfoColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				sqlInfoColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				sqlInfoColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				sqlInfoColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				sqlInfoColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(sqlInfoColumns.T(typeof(ColumnInfo)));
@@ -2200,12 +2200,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				queryStatsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(queryStatsColumns.T(typeof(ColumnInfo)));
@@ -2222,16 +2222,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				syncStatusColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(syncStatusColumns.T(typeof(ColumnInfo)));
@@ -2248,8 +2248,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				optionsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				optionsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				optionsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				optionsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				optionsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(optionsColumns.T(typeof(ColumnInfo)));

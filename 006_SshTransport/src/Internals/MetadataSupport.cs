@@ -359,27 +359,28 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The columns of the metadata tables: d makes one from its description (catalog, schema,
+	/// The columns of the metadata tables: Create makes one from its description (catalog, schema,
 	/// table, name, size, ordinal, type name, key, nullable, hidden, description, reference,
-	/// default, read-only, extra, auto-increment), I one with extra information; c reads the
-	/// PseudoColumns setting ("table=column,...") for a table and D tells whether it names a column.
+	/// default, read-only, extra, auto-increment), CreateWithExtraInfo one with extra information;
+	/// GetPseudoColumns reads the PseudoColumns setting ("table=column,...") for a table and
+	/// NamesColumn tells whether it names a column.
 	/// </summary>
 	internal static class ColumnDefinitionFactory
 	{
-		public static ColumnInfo d(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+		public static ColumnInfo Create(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement)
 		{
 			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), SecurityHelpers.ParseInt(size, 0), 0, 0, typeName,
 				false, false, SecurityHelpers.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
-		public static ColumnInfo I(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+		public static ColumnInfo CreateWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement,
 			bool isDbGenerated, object source, NameMap extraInfo)
 		{
 			global::SharePointProvider.RequestParameters values = new global::SharePointProvider.RequestParameters();
 			if (extraInfo != null) foreach (System.Collections.DictionaryEntry entry in extraInfo) values.Add((string)entry.Key, entry.Value);
-			return d(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+			return Create(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
 		}
 
 		private static int DataType(string typeName)
@@ -397,7 +398,7 @@ namespace SshTransport
 			}
 		}
 
-		public static ParameterCollection<string> c(string setting, string table)
+		public static ParameterCollection<string> GetPseudoColumns(string setting, string table)
 		{
 			ParameterCollection<string> columns = new ParameterCollection<string>();
 			if (SecurityHelpers.IsNullOrEmpty(setting)) return columns;
@@ -411,7 +412,7 @@ namespace SshTransport
 			return columns;
 		}
 
-		public static bool D(ParameterCollection<string> columns, string column)
+		public static bool NamesColumn(ParameterCollection<string> columns, string column)
 		{
 			foreach (string name in columns) if (name == "*" || PathHelpers.E(name, column)) return true;
 			return false;
