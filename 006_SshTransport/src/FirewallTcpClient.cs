@@ -1841,7 +1841,7 @@ namespace SshTransport
 				}
 				catch (System.IO.IOException ex)
 				{
-					throw new ConnectionException(305, "Cannot read from stream: " + ConnectionException.T(ex));
+					throw new ConnectionException(305, "Cannot read from stream: " + ConnectionException.GetMessage(ex));
 				}
 			}
 			finally
@@ -2237,7 +2237,7 @@ namespace SshTransport
 			}
 			catch (Exception ex)
 			{
-				throw new ConnectionException(0, ConnectionException.T(ex));
+				throw new ConnectionException(0, ConnectionException.GetMessage(ex));
 			}
 			return result;
 		}
@@ -2392,7 +2392,7 @@ namespace SshTransport
 					}
 					catch (Exception ex)
 					{
-						throw new ConnectionException(118, "Failed to parse trunked length: " + ConnectionException.T(ex));
+						throw new ConnectionException(118, "Failed to parse trunked length: " + ConnectionException.GetMessage(ex));
 					}
 					break;
 				case 3:

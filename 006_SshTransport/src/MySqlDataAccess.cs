@@ -55,7 +55,7 @@ namespace SshTransport
 					return false;
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void SetAutoCommit(bool newValue)
@@ -70,7 +70,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("SET autocommit=" + (newValue ? "1" : "0"), 1, this.connection);
 				ms.S();
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void BeginTransaction()
@@ -86,7 +86,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("BEGIN", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void CommitTransaction()
@@ -101,7 +101,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("COMMIT", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void RollbackTransaction()
@@ -116,7 +116,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("ROLLBACK", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 		
 		public int GetIsolationLevel()
@@ -165,7 +165,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("SET SESSION TRANSACTION ISOLATION LEVEL " + level, 1, this.connection);
 				ms.S();
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void Reset()
@@ -281,7 +281,7 @@ namespace SshTransport
 
 				return tableInfo.T(typeof(TableInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public TableInfo[] GetViews(String catalog, String schema, String table)
@@ -341,7 +341,7 @@ namespace SshTransport
 
 				return tableInfo.T(typeof(TableInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 		
 		public ColumnInfo[] GetColumns(String catalog, String schema, String table)
@@ -645,7 +645,7 @@ namespace SshTransport
 			    }  
 				return columnInfo.T(typeof(ColumnInfo));
 			}
-	        catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+	        catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 			finally
 			{
 				if (dr != null) {dr.Close();}
@@ -749,7 +749,7 @@ namespace SshTransport
 					indexInfo.Add(iInfo);					
 				}
 			}
-			catch(SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.T(e)); }
+			catch(SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e)); }
 			finally
 			{
 				if (dr != null) {dr.Close();}
@@ -819,7 +819,7 @@ namespace SshTransport
 
 				return spInfo.T(typeof(SpInfo));
 			}				
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public SpParameterInfo[] GetProcedureParameters(String catalog, String schema, String procedure)
@@ -916,7 +916,7 @@ namespace SshTransport
 
 				return paramInfo.T(typeof(SpParameterInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 
@@ -943,7 +943,7 @@ namespace SshTransport
 					QueryContext ms = new QueryContext(sql, 1, this.connection);
 					resultSet = ms.y();
 				}
-				catch (SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.T(e)); }
+				catch (SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e)); }
 			}
 
 			return resultSet;
@@ -1105,7 +1105,7 @@ namespace SshTransport
 					return ms.c();
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		/// <summary> 
@@ -1148,7 +1148,7 @@ namespace SshTransport
 				// field is cleared so Connect can be called again.
 				if (this.connection != null) {this.connection.Close();}
 				this.connection = null;
-				throw new SerializationException("DataContext", CryptoWrapException.T(e));
+				throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));
 			}
 		}
 
@@ -1259,7 +1259,7 @@ namespace SshTransport
 					statement.O(batch);
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 
 			int idx = 0;
 			// The result is flattened in entry order. For example, entries holding 2 and 3 sets
@@ -1380,7 +1380,7 @@ namespace SshTransport
 		
 				return CatalogInfo.Build(catalogNames.T(typeof(String)));
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		/// <summary>
@@ -1444,7 +1444,7 @@ namespace SshTransport
 					}
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("Statement", SecurityHelpers.RK(e));}
+			catch(SerializationException e) {throw new SerializationException("Statement", SecurityHelpers.GetMessage(e));}
 
 			return null;
 		}

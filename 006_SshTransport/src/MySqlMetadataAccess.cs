@@ -684,7 +684,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		try{
 			catalogs = connection.b();
 		}catch(System.Exception ex){
-			throw new SerializationException("GetSchemas", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("GetSchemas", SecurityHelpers.GetMessage(ex), ex);
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = catalogs != null;
@@ -722,7 +722,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		try{
 			schemas = connection.E(catalog);
 		}catch(System.Exception ex){
-			throw new SerializationException("GetCatalogs", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("GetCatalogs", SecurityHelpers.GetMessage(ex), ex);
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = schemas != null;
@@ -781,7 +781,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		catch (System.Exception ex)
 		{
-			throw new SerializationException("", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("", SecurityHelpers.GetMessage(ex), ex);
 		}
 		// The source received only the derived name, so rows are filtered again here by the stored
 		// pattern.
@@ -1255,7 +1255,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
 		else
@@ -1277,7 +1277,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
 		check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
@@ -1510,7 +1510,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			try{
 				foreignKeys = connection.g(catalog, schema, tableName, 2);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
@@ -1520,7 +1520,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			try{
 				foreignKeys = connection.g(catalog, schema, tableName, 1);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -2311,7 +2311,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						overrides.Add(new ColumnOverride(name, value));
 					}
 				} catch (System.Exception ex) {
-					throw new SerializationException("", SecurityHelpers.RK(ex), ex);
+					throw new SerializationException("", SecurityHelpers.GetMessage(ex), ex);
 				}
 			}
 			result = overrides;
@@ -2443,7 +2443,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				{
 					rows = FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString((string)null), rows);
 				}catch(System.Exception ex){
-					throw new SerializationException("", CryptoWrapException.T(ex), ex);
+					throw new SerializationException("", CryptoWrapException.GetMessage(ex), ex);
 				}
 			}
 		}
@@ -2466,7 +2466,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				{
 					rows = FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString((string)null), rows);
 				}catch(System.Exception ex){
-					throw new SerializationException("", CryptoWrapException.T(ex), ex);
+					throw new SerializationException("", CryptoWrapException.GetMessage(ex), ex);
 				}
 			}
 		}

@@ -171,7 +171,7 @@ namespace SshTransport
             SqlTextBuilder s = new SqlTextBuilder();
 
             s.eY(LocalizedMessages.FormatMessage("Invalid row packet.", new object[0]));
-            s.ed(CryptoWrapException.T(ex));
+            s.ed(CryptoWrapException.GetMessage(ex));
 
             throw new SerializationException("QueryResult", s.V());
           }
@@ -369,7 +369,7 @@ namespace SshTransport
       }
       catch (Exception e)
       {
-        throw new SerializationException("", CryptoWrapException.T(e));
+        throw new SerializationException("", CryptoWrapException.GetMessage(e));
       }
 
       return res;

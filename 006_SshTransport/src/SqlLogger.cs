@@ -115,7 +115,7 @@ namespace SshTransport
 			else
 			{
 				string typeName = t.GetType().FullName;
-				Log(level, name, CryptoWrapException.T(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.Ri(t));
+				Log(level, name, CryptoWrapException.GetMessage(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.Ri(t));
 			}
 		}
 

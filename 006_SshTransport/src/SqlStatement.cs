@@ -226,7 +226,7 @@ namespace SshTransport
 			}
 			catch (System.Exception ex)
 			{
-				throw LocalizedMessages.CreateException("Statement", "Failure closing statement. Statement id: {0}, error: {1}", new object[] { stmtId, SecurityHelpers.RK(ex) });
+				throw LocalizedMessages.CreateException("Statement", "Failure closing statement. Statement id: {0}, error: {1}", new object[] { stmtId, SecurityHelpers.GetMessage(ex) });
 			}
 		}
 

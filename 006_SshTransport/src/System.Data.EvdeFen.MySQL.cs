@@ -160,16 +160,16 @@ namespace SshTransport {
                 try {
                     engine.L(trustedCertsFile);
                     args = true;
-                } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert File", SecurityHelpers.RK(e)); }
+                } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert File", SecurityHelpers.GetMessage(e)); }
             }
             if (args == false) {
                 try {
                     engine.h(9, SecurityHelpers.S(trustedCertsFile, false), "", "*");
-                }                catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert Encoded", SecurityHelpers.RK(e)); }
+                }                catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert Encoded", SecurityHelpers.GetMessage(e)); }
             }
             try {
                 engine.A("SSLServerCACerts=" + SecurityHelpers.S(trustedCertsFile, false));
-            } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCACert", SecurityHelpers.RK(e)); }
+            } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCACert", SecurityHelpers.GetMessage(e)); }
         }
         public void SetLogger(ILogger log) {
             logger = log;
@@ -270,7 +270,7 @@ namespace SshTransport {
 				  	argument[0] = CertificateValidator.q(SecurityHelpers.mB(serverCertificate), serverHostName, certEncoded, argument[0]);
 				} catch (Exception e) {
 					if (logger != null) {
-						logger.Log(LogLevel.Error, logPrefix, CryptoWrapException.T(e));
+						logger.Log(LogLevel.Error, logPrefix, CryptoWrapException.GetMessage(e));
 					}
 				}
 			}
@@ -567,7 +567,7 @@ namespace SshTransport {
 					dataHandler.N(data);
 	          	} catch (Exception ex) {
 	          	    if (this.logger != null) {
-	             	    this.logger.Log(LogLevel.Detailed, logPrefix, "SSHChannelData," + SecurityHelpers.RK(ex));
+	             	    this.logger.Log(LogLevel.Detailed, logPrefix, "SSHChannelData," + SecurityHelpers.GetMessage(ex));
 	          	    }
 	            }
 			} else if (dataSink != null) {
@@ -575,7 +575,7 @@ namespace SshTransport {
 					dataSink.TrySendData(data, 0, data.Length);
 				} catch (Exception ex) {
 	          	    if (this.logger != null) {
-	             	    this.logger.Log(LogLevel.Detailed, logPrefix, "SSHChannelData," + SecurityHelpers.RK(ex));
+	             	    this.logger.Log(LogLevel.Detailed, logPrefix, "SSHChannelData," + SecurityHelpers.GetMessage(ex));
 	          	    }
 	            }
 			}

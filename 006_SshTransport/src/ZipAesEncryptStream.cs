@@ -28,7 +28,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public ZipAesEncryptStream(ZipWriteStream output, int keyStrength, byte[] password, AesKeyData keyData) {
@@ -39,7 +39,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 			output.Write(Salt, 0, Salt.Length);
 			output.Write(PasswordVerifier, 0, PasswordVerifier.Length);
@@ -93,7 +93,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public void WriteByte(int value) {
@@ -125,7 +125,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public void Finish() {

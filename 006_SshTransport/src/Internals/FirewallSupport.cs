@@ -419,7 +419,7 @@ namespace SshTransport
 		public void O(bool value) { f = value; }
 		public void Lo() { bze = false; bzg = 0L; }
 		/// <summary>Records the error of the operation (null clears it).</summary>
-		public void O(Exception error) { e = error == null ? null : error as ConnectionException ?? new ConnectionException(error, 0, ConnectionException.T(error)); }
+		public void O(Exception error) { e = error == null ? null : error as ConnectionException ?? new ConnectionException(error, 0, ConnectionException.GetMessage(error)); }
 		/// <summary>Raises an error event for the error.</summary>
 		public void j(ConnectionException error) { if (error != null) ReportError(error.O(), error.y()); }
 		/// <summary>Trace of bytes that came in (1) or went out.</summary>

@@ -82,7 +82,7 @@ namespace SshTransport
 		public static string[] ie(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
 		public static string mS(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
 
-		public static string RK(Exception ex) { return ex == null ? "" : ex.Message; }
+		public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 
 		/// <summary>Stack trace of an exception.</summary>
 		public static string Ri(Exception ex) { return ex == null ? "" : ex.StackTrace; }
@@ -176,8 +176,7 @@ namespace SshTransport
 		public string y() { return Message; }
 
 		/// <summary>Message of an exception, as shown in logs and errors.</summary>
-		public static string T(Exception ex) { return ex == null ? "" : ex.Message; }
-		public static string GetMessage(Exception ex) { return T(ex); }
+		public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 	}
 
 	/// <summary>Log levels passed to ILogger.Log.</summary>
