@@ -91,7 +91,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                         keyKind = ((Passphrase != null && Passphrase.Length > 0) ? "PRIVATE" : "PUBLIC");
                     }
 
-                    if (blockType != null && PathHelpers.Matches(blockType, "CERTIFICATE"))
+                    if (blockType != null && PathHelpers.EqualsIgnoreCase(blockType, "CERTIFICATE"))
                     {
                         StoreEntry entry = new StoreEntry();
                         entry.Certificate = LoadCertificate(CryptoHelper.DecodeBase64(StringHelper.ToBytes(content)));
@@ -375,12 +375,12 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             throw new CryptoWrapException(ex, 271, "Cannot open certificate store: unknown key structure. Please verify that the PEM data is correctly encoded.");
         }
 
-        if (PathHelpers.Matches(algorithm, "ssh-rsa"))
+        if (PathHelpers.EqualsIgnoreCase(algorithm, "ssh-rsa"))
         {
             return new OpenSshRsaPublicKey(publicReader, privateReader, password);
         }
 
-        if (PathHelpers.Matches(algorithm, "ssh-dss"))
+        if (PathHelpers.EqualsIgnoreCase(algorithm, "ssh-dss"))
         {
             return new OpenSshDsaPublicKey(publicReader, privateReader, password);
         }
@@ -400,7 +400,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         string DEK_Info = null;
         // Despite the name, this is true only for PRIVATE blocks, and it sends decoding to the
         // private-key branch below.
-        bool isPublicKey = kind != null && PathHelpers.Matches(kind, "PRIVATE");
+        bool isPublicKey = kind != null && PathHelpers.EqualsIgnoreCase(kind, "PRIVATE");
         IKeyPair ret = null;
 
         if (headers != null && headers.Length > 0)
@@ -417,7 +417,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                     if (value != null && value.Length > 0)
                     {
                         value = value.Trim();
-                        if (PathHelpers.Matches(name, "DEK-Info"))
+                        if (PathHelpers.EqualsIgnoreCase(name, "DEK-Info"))
                         {
                             // DEK-Info is "cipher,hex IV". The IV length follows the hex text, so a
                             // header with no comma makes parts[1] fail.
@@ -435,7 +435,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
         // the label checks.
         data = CryptoHelper.DecodeBase64(data);
 
-        if (PathHelpers.Matches(label, "SSH2 ENCRYPTED PRIVATE"))
+        if (PathHelpers.EqualsIgnoreCase(label, "SSH2 ENCRYPTED PRIVATE"))
         {
             var reader = new ByteWriter(data);
 
@@ -471,7 +471,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 ret = new SshEcPrivateKey(data, password);
             }
         }
-        else if (PathHelpers.Matches(label, "SSH2 PUBLIC"))
+        else if (PathHelpers.EqualsIgnoreCase(label, "SSH2 PUBLIC"))
         {
             var reader = new ByteWriter(data);
             var algorithm = "";
@@ -485,12 +485,12 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 throw new CryptoWrapException(ex, 271, "Cannot open certificate store: unknown key structure. Please verify that the PEM data is correctly encoded.");
             }
 
-            if (PathHelpers.Matches(algorithm, "ssh-rsa"))
+            if (PathHelpers.EqualsIgnoreCase(algorithm, "ssh-rsa"))
             {
                 return new SshRsaPublicKey(reader, password);
             }
 
-            if (PathHelpers.Matches(algorithm, "ssh-dss"))
+            if (PathHelpers.EqualsIgnoreCase(algorithm, "ssh-dss"))
             {
                 return new SshDsaPublicKey(reader, password);
             }
@@ -508,11 +508,11 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             {
                 // With no DEK-Info header, a plain or encrypted PRIVATE block is read as PKCS#8. A
                 // header-encrypted legacy block falls through to DecryptKey instead.
-                if (DEK_Info == null && EncIV == null && (PathHelpers.Matches(label, "ENCRYPTED PRIVATE") || PathHelpers.Matches(label, "PRIVATE")))
+                if (DEK_Info == null && EncIV == null && (PathHelpers.EqualsIgnoreCase(label, "ENCRYPTED PRIVATE") || PathHelpers.EqualsIgnoreCase(label, "PRIVATE")))
                 {
-                    ret = DecodePkcs8Key(data, false, PathHelpers.Matches(label, "ENCRYPTED PRIVATE"), passphrase, password);
+                    ret = DecodePkcs8Key(data, false, PathHelpers.EqualsIgnoreCase(label, "ENCRYPTED PRIVATE"), passphrase, password);
                 }
-                else if (PathHelpers.Matches(label, "OPENSSH PRIVATE"))
+                else if (PathHelpers.EqualsIgnoreCase(label, "OPENSSH PRIVATE"))
                 {
                     ret = DecodeOpenSshKey(data, passphrase, password);
                 }
@@ -522,33 +522,33 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                     // call still runs when no header was given.
                     data = CryptoHelper.DecryptKey(data, passphrase, DEK_Info, EncIV, false);
 
-                    if (PathHelpers.Matches(label, "RSA PRIVATE"))
+                    if (PathHelpers.EqualsIgnoreCase(label, "RSA PRIVATE"))
                     {
                         ret = new RsaPrivateKey(data, password);
                     }
-                    else if (PathHelpers.Matches(label, "DSA PRIVATE"))
+                    else if (PathHelpers.EqualsIgnoreCase(label, "DSA PRIVATE"))
                     {
                         ret = new DsaPrivateKey(data, password);
                     }
-                    else if (PathHelpers.Matches(label, "EC PRIVATE"))
+                    else if (PathHelpers.EqualsIgnoreCase(label, "EC PRIVATE"))
                     {
                         ret = new EcPrivateKey(data, password);
                     }
                 }
             }
-            else if (PathHelpers.Matches(label, "RSA PUBLIC"))
+            else if (PathHelpers.EqualsIgnoreCase(label, "RSA PUBLIC"))
             {
                 ret = new RsaPublicKey(data, password);
             }
-            else if (PathHelpers.Matches(label, "DSA PUBLIC"))
+            else if (PathHelpers.EqualsIgnoreCase(label, "DSA PUBLIC"))
             {
                 ret = new DsaPublicKey(data, password);
             }
-            else if (PathHelpers.Matches(label, "EC PUBLIC"))
+            else if (PathHelpers.EqualsIgnoreCase(label, "EC PUBLIC"))
             {
                 ret = new EcPublicKey(data, password);
             }
-            else if (PathHelpers.Matches(label, "PUBLIC"))
+            else if (PathHelpers.EqualsIgnoreCase(label, "PUBLIC"))
             {
                 ret = DecodePublicKey(data, password);
             }
@@ -659,7 +659,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             var reader = new ByteWriter(data);
             var magic = reader.ReadCString();
 
-            if (!PathHelpers.Matches(magic, "openssh-key-v1"))
+            if (!PathHelpers.EqualsIgnoreCase(magic, "openssh-key-v1"))
             {
                 throw new CryptoWrapException("Error decoding MAGIC.");
             }
@@ -669,7 +669,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             var cipherName = reader.ReadString();
             var kdfName = reader.ReadString();
         
-            if (PathHelpers.Matches(kdfName, "none"))
+            if (PathHelpers.EqualsIgnoreCase(kdfName, "none"))
             {
                 // With KDF "none", the KDF options string is read and dropped, and salt and rounds
                 // keep their empty defaults.
@@ -692,24 +692,24 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             // The public key fields are read only to move past them; the key is rebuilt from the
             // private section.
             var publicType = reader.ReadString();
-            if (PathHelpers.Matches(publicType, "ssh-rsa"))
+            if (PathHelpers.EqualsIgnoreCase(publicType, "ssh-rsa"))
             {
                 reader.ReadBytes();
                 reader.ReadBytes();
             }
-            else if (PathHelpers.Matches(publicType, "ssh-dss"))
+            else if (PathHelpers.EqualsIgnoreCase(publicType, "ssh-dss"))
             {
                 reader.ReadBytes();
                 reader.ReadBytes();
                 reader.ReadBytes();
                 reader.ReadBytes();
             }
-            else if (PathHelpers.Matches(publicType, "ecdsa-sha2-nistp256"))
+            else if (PathHelpers.EqualsIgnoreCase(publicType, "ecdsa-sha2-nistp256"))
             {
                 reader.ReadString();
                 reader.ReadBytes();
             }
-            else if (PathHelpers.Matches(publicType, "ssh-ed25519"))
+            else if (PathHelpers.EqualsIgnoreCase(publicType, "ssh-ed25519"))
             {
                 reader.ReadBytes();
             }
@@ -745,7 +745,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
             reader.ReadInt();
             reader.ReadInt();
             var keyType = reader.ReadString();
-            if (PathHelpers.Matches(keyType, "ssh-rsa"))
+            if (PathHelpers.EqualsIgnoreCase(keyType, "ssh-rsa"))
             {
                 var rsaParameters = default(RSAParameters);
                 rsaParameters.Modulus = reader.ReadBytes();
@@ -758,7 +758,7 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 rsaParameters.Q = reader.ReadBytes();
                 result = new RsaKey(rsaParameters, password);
             }
-            else if (PathHelpers.Matches(keyType, "ssh-dss"))
+            else if (PathHelpers.EqualsIgnoreCase(keyType, "ssh-dss"))
             {
                 var dsaParameters = default(DSAParameters);
                 dsaParameters.P = reader.ReadBytes();
@@ -768,14 +768,14 @@ internal class CertificateStore : CryptoConstants, ICertificateStore
                 dsaParameters.X = reader.ReadBytes();
                 result = new DsaKey(dsaParameters, password);
             }
-            else if (PathHelpers.Matches(keyType, "ecdsa-sha2-nistp256"))
+            else if (PathHelpers.EqualsIgnoreCase(keyType, "ecdsa-sha2-nistp256"))
             {
                 string curveOid = EcCurves.GetCurveOid(reader.ReadString());
                 var publicPoint = EcCurves.DecodePoint(reader.ReadBytes(), curveOid);
                 var privateValue = new BigNumber(1, reader.ReadBytes());
                 result = new EcdsaSshKey(curveOid, publicPoint, privateValue, password);
             }
-            else if (PathHelpers.Matches(keyType, "ssh-ed25519"))
+            else if (PathHelpers.EqualsIgnoreCase(keyType, "ssh-ed25519"))
             {
                 reader.ReadBytes();
                 reader.ReadBytes();

@@ -88,7 +88,7 @@ namespace SshTransport
 			for (int num = 0; num < Charsets.Length; num++)
 			{
 				CharsetInfo charset = Charsets[num];
-				if (PathHelpers.E(charsetName, charset.GetName()))
+				if (PathHelpers.EqualsIgnoreCase(charsetName, charset.GetName()))
 				{
 					result = charset;
 					break;

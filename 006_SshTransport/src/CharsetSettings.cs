@@ -52,7 +52,7 @@ namespace SshTransport
 		/// </summary>
 		public bool IsCharset(string cs)
 		{
-			bool result = cs != null && PathHelpers.E(cs, charsetName);
+			bool result = cs != null && PathHelpers.EqualsIgnoreCase(cs, charsetName);
 			return result;
 		}
 

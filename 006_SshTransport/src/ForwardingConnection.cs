@@ -163,7 +163,7 @@ namespace SshTransport
 
             String a2 = cnonce;
             if (a2.StartsWith("*"))
-                a2 = PathHelpers.U(a2, 1);
+                a2 = PathHelpers.SubstringFrom(a2, 1);
 
             String a1 = "";
 
@@ -184,7 +184,7 @@ namespace SshTransport
 
             // auth-int also covers the request body, which is why SetRequestInfo turns a null body
             // into an empty array.
-            if (PathHelpers.E(qop, "auth-int"))
+            if (PathHelpers.EqualsIgnoreCase(qop, "auth-int"))
             {
                 a2_1 = a2_1 + ":" + HashHex(digestType, StringHelper.D(body));
             }
@@ -233,7 +233,7 @@ namespace SshTransport
 
             String a2 = this.cnonce;
             if (a2.StartsWith("*"))
-                a2 = PathHelpers.U(a2, 1);
+                a2 = PathHelpers.SubstringFrom(a2, 1);
             sb.Ld(", cnonce=\"" + a2 + "\"");
 
             sb.Ld(", response=\"" + this.ComputeResponse() + "\"");
@@ -291,7 +291,7 @@ namespace SshTransport
             if (endOffset == -1)
                 endOffset = challenge[challenge.Length - 1] == '"' ? challenge.Length - 1 : challenge.Length;
 
-            return PathHelpers.b(challenge, offset, endOffset);
+            return PathHelpers.SubstringBetween(challenge, offset, endOffset);
         }
 
         private static String HashHex(int digestType, String value)

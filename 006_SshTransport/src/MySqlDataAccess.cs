@@ -1557,11 +1557,11 @@ namespace SshTransport
 							// Only BOOLEAN and DATETIME procedure parameters get special handling;
 							// every other type is sent as its string form with an undefined field
 							// type.
-							if (PathHelpers.E(dataType, "BOOLEAN"))
+							if (PathHelpers.EqualsIgnoreCase(dataType, "BOOLEAN"))
 							{
 								fieldType = FieldType.BIT;
 							}
-							else if (PathHelpers.E(dataType, "DATETIME"))
+							else if (PathHelpers.EqualsIgnoreCase(dataType, "DATETIME"))
 							{
 								// DATETIME values are normalised to "yyyy-MM-dd HH:mm:ss", for
 								// example "2020-01-02 03:04:05".

@@ -557,7 +557,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
 																		// filled in.
-																		check = !PathHelpers.E(propertyName, "RTK") && !PathHelpers.E(propertyName, "OAuthClientId") && !PathHelpers.E(propertyName, "OAuthClientSecret");
+																		check = !PathHelpers.EqualsIgnoreCase(propertyName, "RTK") && !PathHelpers.EqualsIgnoreCase(propertyName, "OAuthClientId") && !PathHelpers.EqualsIgnoreCase(propertyName, "OAuthClientSecret");
 																		if (check)
 																		{
 																			check = propertyNames.Contains(propertyName);
@@ -2393,7 +2393,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					bool isMatch = false;
 					// Only LIKE and = are handled. Any other operator matches no row. A null cell
 					// never matches.
-					check = PathHelpers.E(operatorName, "LIKE");
+					check = PathHelpers.EqualsIgnoreCase(operatorName, "LIKE");
 					if (check)
 					{
 						isMatch = LikeMatcher.i(cellValue, SecurityHelpers.mC(value));
@@ -2403,7 +2403,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						check = operatorName.Equals("=");
 						if (check)
 						{
-							isMatch = PathHelpers.E(cellValue, value);
+							isMatch = PathHelpers.EqualsIgnoreCase(cellValue, value);
 						}
 					}
 					check = isMatch;
@@ -2990,7 +2990,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			while (enumerator.MoveNext())
 			{
 				SqlColumn column = enumerator.Current;
-				bool isMatch = PathHelpers.E(columnName, column.GetAlias()) || PathHelpers.E(columnName, column.GetColumnName());
+				bool isMatch = PathHelpers.EqualsIgnoreCase(columnName, column.GetAlias()) || PathHelpers.EqualsIgnoreCase(columnName, column.GetColumnName());
 				if (isMatch)
 				{
 					name = column.GetColumnName();
@@ -3011,7 +3011,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		// The value is looked up under the column name first. The alias is tried only when nothing
 		// was found and it differs. For example, "SELECT TableName AS t ... WHERE t = 'x'" is
 		// found through the alias.
-		bool found = value != null || PathHelpers.E(name, alias);
+		bool found = value != null || PathHelpers.EqualsIgnoreCase(name, alias);
 		string result;
 		if (!found)
 		{

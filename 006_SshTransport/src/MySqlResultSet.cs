@@ -861,16 +861,16 @@ namespace SshTransport
         // hours=20, days=10.
         if (dot > 0 && dot < total_len - 1)
         {
-          s = Int32.Parse(PathHelpers.U(value, dot + 1));
-          m = Int32.Parse(PathHelpers.b(value, dot - 2, dot));
-          h = Int32.Parse(PathHelpers.b(value, dot - 5, dot - 3));
-          d = Int32.Parse(PathHelpers.b(value, 0, dot - 6));
+          s = Int32.Parse(PathHelpers.SubstringFrom(value, dot + 1));
+          m = Int32.Parse(PathHelpers.SubstringBetween(value, dot - 2, dot));
+          h = Int32.Parse(PathHelpers.SubstringBetween(value, dot - 5, dot - 3));
+          d = Int32.Parse(PathHelpers.SubstringBetween(value, 0, dot - 6));
         }
         else
         {
-          m = Int32.Parse(PathHelpers.U(value, total_len - 2));
-          h = Int32.Parse(PathHelpers.b(value, total_len - 5, total_len - 3));
-          d = Int32.Parse(PathHelpers.b(value, 0, total_len - 6));
+          m = Int32.Parse(PathHelpers.SubstringFrom(value, total_len - 2));
+          h = Int32.Parse(PathHelpers.SubstringBetween(value, total_len - 5, total_len - 3));
+          d = Int32.Parse(PathHelpers.SubstringBetween(value, 0, total_len - 6));
         }
 
         // A leading '-' also makes the parts negative when the day part parses as 0, for example
@@ -895,9 +895,9 @@ namespace SshTransport
       try
       {
         // Expects "yyyy-MM-dd" at fixed places: "2020-01-02" gives 2020, 1, 2.
-        int year = Int32.Parse(PathHelpers.b(value, 0, 4));
-        int m = Int32.Parse(PathHelpers.b(value, 5, 7));
-        int d = Int32.Parse(PathHelpers.b(value, 8, 10));
+        int year = Int32.Parse(PathHelpers.SubstringBetween(value, 0, 4));
+        int m = Int32.Parse(PathHelpers.SubstringBetween(value, 5, 7));
+        int d = Int32.Parse(PathHelpers.SubstringBetween(value, 8, 10));
 
         DateTimeHelper result = new DateTimeHelper(year, m, d);
 
@@ -1025,7 +1025,7 @@ namespace SshTransport
       }
 
       // NULL counts as a zero date. A type with no zero value counts only when the value is NULL.
-      if (value != null && (zeroValue == null || !PathHelpers.E(value, zeroValue)))
+      if (value != null && (zeroValue == null || !PathHelpers.EqualsIgnoreCase(value, zeroValue)))
       {
         return false;
       }

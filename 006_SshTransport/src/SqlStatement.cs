@@ -382,13 +382,13 @@ namespace SshTransport
 				_name = name;
 				if (_name.StartsWith("@"))
 				{
-					_name = PathHelpers.U(_name, 1);
+					_name = PathHelpers.SubstringFrom(_name, 1);
 				}
 
 				for (i = 0; i < parameters.U(); i++)
 				{
 					_param = parameters.Jh(i);
-					if (PathHelpers.E(_name, _param.GetName()))
+					if (PathHelpers.EqualsIgnoreCase(_name, _param.GetName()))
 					{
 						return _param;
 					}
@@ -415,7 +415,7 @@ namespace SshTransport
                         SqlToken token = tokenizer.NextToken();
                         if (token.Kind == TokenKind.Identifier && token.Value.IndexOf('`') > -1)
                         {
-                            sb.Ld(PathHelpers.b(_sql, lastTokenEnd, pos));
+                            sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, pos));
                             string name = token.Value.Replace("`", "``");
                             sb.Ld(" `").Ld(name).Ld("`");
                             lastTokenEnd = tokenizer.CurrentPosition();
@@ -424,7 +424,7 @@ namespace SshTransport
 
                     if (lastTokenEnd < _sql.Length)
                     {
-                        sb.Ld(PathHelpers.b(_sql, lastTokenEnd, _sql.Length));
+                        sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, _sql.Length));
                     }
                 }
 

@@ -27,14 +27,14 @@ namespace SshTransport
 			string catalog = table.GetCatalog();
 			if (catalog != null)
 			{
-				if (!PathHelpers.E(catalog, other.GetCatalog()))
+				if (!PathHelpers.EqualsIgnoreCase(catalog, other.GetCatalog()))
 				{
 					return false;
 				}
 			}
 
 			string tableName = table.GetName();
-			return PathHelpers.E(tableName, other.GetName());
+			return PathHelpers.EqualsIgnoreCase(tableName, other.GetName());
 		}
 
 		public ObjectList<StatementParameter> GetParameters()

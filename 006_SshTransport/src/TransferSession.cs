@@ -138,7 +138,7 @@ namespace SshTransport {
 				// "\n\r\n" so that its "\r" completes the pair.
 				txt = u.EndsWith("\r") ? (u + "\n\r\n") : (u + "\r\n\r\n");
 				af1 = txt.IndexOf("\r\n\r\n");
-				af = PathHelpers.b(txt, 0, af1 + 2);
+				af = PathHelpers.SubstringBetween(txt, 0, af1 + 2);
 			}
 
 			return af;

@@ -115,16 +115,14 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Substring and comparison helpers: b takes [start, end), U the rest from start, E compares
-	/// ignoring case.
+	/// Substring and comparison helpers: SubstringBetween takes [start, end), SubstringFrom the
+	/// rest from start, EqualsIgnoreCase compares ignoring case.
 	/// </summary>
 	internal static class PathHelpers
 	{
-		public static string b(string value, int start, int end) { return value.Substring(start, end - start); }
-		public static string U(string value, int start) { return value.Substring(start); }
-		public static bool E(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool EqualsIgnoreCase(string a, string b) { return E(a, b); }
-		public static bool Matches(string a, string b) { return E(a, b); }
+		public static string SubstringBetween(string value, int start, int end) { return value.Substring(start, end - start); }
+		public static string SubstringFrom(string value, int start) { return value.Substring(start); }
+		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 	}
 
 	/// <summary>

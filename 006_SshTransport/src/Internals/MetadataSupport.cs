@@ -31,7 +31,7 @@ namespace SshTransport
 		{
 			foreach (string keyword in SecurityHelpers.ie(ProviderConfig.GetKeywords(), ','))
 			{
-				if (PathHelpers.E(keyword.Trim(), capability)) return true;
+				if (PathHelpers.EqualsIgnoreCase(keyword.Trim(), capability)) return true;
 			}
 			return false;
 		}
@@ -55,7 +55,7 @@ namespace SshTransport
 			TableSet tables = new TableSet();
 			foreach (TableInfo info in Named(GetAccess().GetTables(catalog, schema, table), table))
 			{
-				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string type) { return PathHelpers.E(type, info.GetTableType()); }) < 0) continue;
+				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string type) { return PathHelpers.EqualsIgnoreCase(type, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
 			if (options != null && options.K) tables.U();
@@ -73,7 +73,7 @@ namespace SshTransport
 		/// <summary>The items of the name given (the data access lists every table or procedure of the database).</summary>
 		private static T[] Named<T>(T[] items, string name, Func<T, string> nameOf)
 		{
-			return name == null ? items : Array.FindAll(items, delegate(T info) { return PathHelpers.E(nameOf(info), name); });
+			return name == null ? items : Array.FindAll(items, delegate(T info) { return PathHelpers.EqualsIgnoreCase(nameOf(info), name); });
 		}
 
 		/// <summary>The tables and then the views.</summary>
@@ -407,14 +407,14 @@ namespace SshTransport
 				int eq = item.IndexOf('=');
 				if (eq <= 0) continue;
 				string name = item.Substring(0, eq).Trim();
-				if (name == "*" || PathHelpers.E(name, table)) columns.Add(item.Substring(eq + 1).Trim());
+				if (name == "*" || PathHelpers.EqualsIgnoreCase(name, table)) columns.Add(item.Substring(eq + 1).Trim());
 			}
 			return columns;
 		}
 
 		public static bool NamesColumn(ParameterCollection<string> columns, string column)
 		{
-			foreach (string name in columns) if (name == "*" || PathHelpers.E(name, column)) return true;
+			foreach (string name in columns) if (name == "*" || PathHelpers.EqualsIgnoreCase(name, column)) return true;
 			return false;
 		}
 	}
@@ -468,7 +468,7 @@ namespace SshTransport
 			for (int i = 0; i < parameters.Size(); i++)
 			{
 				QueryParameter parameter = parameters.Get(i);
-				if (parameter != null && PathHelpers.E(parameter.GetName().TrimStart('@'), wanted)) return parameter;
+				if (parameter != null && PathHelpers.EqualsIgnoreCase(parameter.GetName().TrimStart('@'), wanted)) return parameter;
 			}
 			return null;
 		}

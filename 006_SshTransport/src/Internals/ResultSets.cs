@@ -71,7 +71,7 @@ namespace SshTransport
 		public string H(int index) { return this[index].GetColumnName(); }
 
 		/// <summary>The place of a column by name (any case), -1 when there is none.</summary>
-		public int H(string name, string table) { return FindIndex(delegate(ColumnInfo c) { return PathHelpers.E(c.GetColumnName(), name); }); }
+		public int H(string name, string table) { return FindIndex(delegate(ColumnInfo c) { return PathHelpers.EqualsIgnoreCase(c.GetColumnName(), name); }); }
 
 		/// <summary>Keeps the columns whose field (SchemaName, TableName, ColumnName) matches the LIKE pattern.</summary>
 		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(ColumnInfo c) { return field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : c.GetColumnName(); }); }
