@@ -58,7 +58,7 @@ namespace SshTransport
 				{
 					mode
 				};
-				throw new Exception(SecurityHelpers.iK(format, arg));
+				throw new Exception(SecurityHelpers.FormatTemplate(format, arg));
 			}
 			return result3;
 		}

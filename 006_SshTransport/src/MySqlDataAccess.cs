@@ -599,7 +599,7 @@ namespace SshTransport
 			    String extra = (String)dr.GetValue(AttributeIndex, SqlValueType.STRING);  
 			    // EXTRA is split on commas, and any part equal to AUTO_INCREMENT marks the column
 			    // as auto-increment.
-			    String[] parts = SecurityHelpers.nz(extra, ",");  
+			    String[] parts = SecurityHelpers.SplitTrimmed(extra, ",");  
 			    if(parts != null)  
 			    {  
 			      String[] values = parts;  
@@ -1709,7 +1709,7 @@ namespace SshTransport
 			// {0} and {1} are replaced by quoted escaped literals, or the word NULL, which makes
 			// the matching filter always true.
 			String schemaName = ProtocolHelper.IsEnabled ? schema : catalog;
-			QueryContext statement = new QueryContext(SecurityHelpers.iK(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
+			QueryContext statement = new QueryContext(SecurityHelpers.FormatTemplate(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
 			MySqlResultSet resultSet = statement.c();
 					
 			while (resultSet.Next())

@@ -378,7 +378,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				schemaName = SecurityHelpers.ig(this.schemaNamePattern, buffer) ? null : buffer.ToString();
+				schemaName = SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, buffer) ? null : buffer.ToString();
 			}
 			
 			check = this.tableNamePattern == null;
@@ -388,7 +388,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				tableName = SecurityHelpers.ig(this.tableNamePattern, buffer) ? null : buffer.ToString();
+				tableName = SecurityHelpers.HasLikeWildcard(this.tableNamePattern, buffer) ? null : buffer.ToString();
 			}
 			
 			check = this.columnNamePattern == null;
@@ -398,11 +398,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				columnName = SecurityHelpers.ig(this.columnNamePattern, buffer) ? null : buffer.ToString();
+				columnName = SecurityHelpers.HasLikeWildcard(this.columnNamePattern, buffer) ? null : buffer.ToString();
 			}
 			// As for the tables: a LIKE value is a pattern, an equal one the name itself ('_' and all).
 			this.procedureNamePattern = this.GetCriteriaValue(statement, "ProcedureName", parameters, true);
-			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
+			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 			
 			object criteriaValue = statement.GetCriteria() == null ? null : statement.GetCriteria().Evaluate();
 			ParameterCollection<MetadataRow> rows = null;
@@ -553,7 +553,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																	for (int index = 0; index < properties.f(); index++)
 																	{
 																		MetadataRow property = properties.K(index);
-																		string propertyName = SecurityHelpers.mS(property.GetText("PropertyName"));
+																		string propertyName = SecurityHelpers.ToInvariantString(property.GetText("PropertyName"));
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
 																		// filled in.
@@ -785,12 +785,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		// The source received only the derived name, so rows are filtered again here by the stored
 		// pattern.
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.tableNamePattern, "TableName");
@@ -1007,12 +1007,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		IndexInfoSet indexes = null;
 		indexes = connection.m(catalog, schema, tableName);
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			indexes.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			indexes.G(5, this.tableNamePattern, "TableName");
@@ -1055,12 +1055,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableSet views = connection.r(catalog, schema, viewName);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			views.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			views.G(5, this.tableNamePattern, "TableName");
@@ -1121,12 +1121,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetTablesAndViews(string catalog, string schema, string tableName)
 	{
 		TableSet tables = connection.T(catalog, schema, tableName, false);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.tableNamePattern, "TableName");
@@ -1280,17 +1280,17 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
-		check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.tableNamePattern, "TableName");
 		}
-		check = !SecurityHelpers.ig(this.columnNamePattern, null) || this.columnNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.columnNamePattern, "ColumnName");
@@ -1530,11 +1530,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Gets a metadata of the Procedures as a list of rows.
 	private ParameterCollection<MetadataRow> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
 		ProcedureSet procedures = connection.M(catalog, schema, procedureName, false);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedures.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.procedureNamePattern, null) || this.procedureNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
 			procedures.G(5, this.procedureNamePattern, "ProcedureName");
 		}
@@ -1561,15 +1561,15 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Gets a metadata of the SP parameters as a list of rows.
 	private ParameterCollection<MetadataRow> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
 		ParameterCollection procedureParameters = connection.A(catalog, schema, procedureName);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.procedureNamePattern, null) || this.procedureNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.procedureNamePattern, "ProcedureName");
 		}
-		check = !SecurityHelpers.ig(this.columnNamePattern, null) || this.columnNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.columnNamePattern, "ColumnName");
 		}
@@ -2396,7 +2396,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					check = PathHelpers.EqualsIgnoreCase(operatorName, "LIKE");
 					if (check)
 					{
-						isMatch = LikeMatcher.i(cellValue, SecurityHelpers.mC(value));
+						isMatch = LikeMatcher.i(cellValue, SecurityHelpers.LikeToRegex(value));
 					}
 					else
 					{
@@ -2687,7 +2687,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			// Items are trimmed and upper-cased. For example, " left, concat" becomes
 			// "LEFT,CONCAT". An empty setting returns the default list below.
 			foreach (string item in items)
@@ -2717,7 +2717,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			foreach (string item in items)
 			{
 				string name = item.Trim();
@@ -2745,7 +2745,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			foreach (string item in items)
 			{
 				string name = item.Trim();

@@ -102,7 +102,7 @@ namespace SshTransport
 				}
 				else if (this.packets == null || this.packets.U() == 0)
 				{
-					SecurityHelpers.iL(this.syncRoot, this.timeout);
+					SecurityHelpers.Wait(this.syncRoot, this.timeout);
 				}
 			}
 			finally
@@ -174,7 +174,7 @@ namespace SshTransport
 						}
 						byte[] value = this.CopyPacket(this.buffer, i, num2);
 						this.packets.Add(value);
-						SecurityHelpers.RB(this.syncRoot);
+						SecurityHelpers.PulseAll(this.syncRoot);
 						i += num2;
 						this.pendingPacketLength = -1;
 						// Each complete packet is shifted out of the buffer and the scan restarts

@@ -103,7 +103,7 @@ namespace SshTransport
 
 		public void Log(int level, string name, string messageTemplate, params string[] e)
 		{
-			string text = SecurityHelpers.iK(messageTemplate, e);
+			string text = SecurityHelpers.FormatTemplate(messageTemplate, e);
 			Log(level, name, text);
 		}
 
@@ -115,7 +115,7 @@ namespace SshTransport
 			else
 			{
 				string typeName = t.GetType().FullName;
-				Log(level, name, CryptoWrapException.GetMessage(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.Ri(t));
+				Log(level, name, CryptoWrapException.GetMessage(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.GetStackTrace(t));
 			}
 		}
 

@@ -267,7 +267,7 @@ namespace SshTransport {
         public void OnServerAuthentication(byte[] certEncoded, String certSubject, String certIssuer, String status, bool[] argument) {
 			if (!argument[0]) {
             	try {
-				  	argument[0] = CertificateValidator.q(SecurityHelpers.mB(serverCertificate), serverHostName, certEncoded, argument[0]);
+				  	argument[0] = CertificateValidator.q(SecurityHelpers.ReadSettingBytes(serverCertificate), serverHostName, certEncoded, argument[0]);
 				} catch (Exception e) {
 					if (logger != null) {
 						logger.Log(LogLevel.Error, logPrefix, CryptoWrapException.GetMessage(e));

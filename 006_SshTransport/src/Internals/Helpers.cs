@@ -36,7 +36,7 @@ namespace SshTransport
 		}
 
 		/// <summary>The parts of a text between separators, trimmed; null for null text.</summary>
-		public static string[] nz(string value, string separator)
+		public static string[] SplitTrimmed(string value, string separator)
 		{
 			if (value == null) return null;
 			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
@@ -45,11 +45,10 @@ namespace SshTransport
 		}
 
 		/// <summary>Formats a template with {0}-style placeholders.</summary>
-		public static string iK(string template, string[] args) { return args == null ? template : string.Format(template, args); }
+		public static string FormatTemplate(string template, string[] args) { return args == null ? template : string.Format(template, args); }
 
-		/// <summary>Message of an exception.</summary>
 		/// <summary>Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); if not, its plain text goes to the buffer.</summary>
-		public static bool ig(string pattern, TextBuffer buffer)
+		public static bool HasLikeWildcard(string pattern, TextBuffer buffer)
 		{
 			if (pattern == null) return false;
 			StringBuilder text = new StringBuilder();
@@ -65,7 +64,7 @@ namespace SshTransport
 		}
 
 		/// <summary>The regular expression of a LIKE pattern ('%' any text, '_' one character, '\' escapes).</summary>
-		public static string mC(string pattern)
+		public static string LikeToRegex(string pattern)
 		{
 			StringBuilder regex = new StringBuilder("^");
 			for (int i = 0; i < pattern.Length; i++)
@@ -79,26 +78,26 @@ namespace SshTransport
 			return regex.Append('$').ToString();
 		}
 
-		public static string[] ie(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
-		public static string mS(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+		public static string[] Split(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
+		public static string ToInvariantString(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
 
 		public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 
 		/// <summary>Stack trace of an exception.</summary>
-		public static string Ri(Exception ex) { return ex == null ? "" : ex.StackTrace; }
+		public static string GetStackTrace(Exception ex) { return ex == null ? "" : ex.StackTrace; }
 
 		/// <summary>Waits on the lock (held by the caller) for the given seconds, or until pulsed; 0 waits until pulsed.</summary>
-		public static void iL(object syncRoot, int timeout)
+		public static void Wait(object syncRoot, int timeout)
 		{
 			if (timeout > 0) Monitor.Wait(syncRoot, timeout * 1000);
 			else Monitor.Wait(syncRoot);
 		}
 
 		/// <summary>Wakes every thread waiting on the lock (held by the caller).</summary>
-		public static void RB(object syncRoot) { Monitor.PulseAll(syncRoot); }
+		public static void PulseAll(object syncRoot) { Monitor.PulseAll(syncRoot); }
 
 		/// <summary>Bytes of a certificate setting: the file's bytes when it names a file, else the text's.</summary>
-		public static byte[] mB(string value)
+		public static byte[] ReadSettingBytes(string value)
 		{
 			if (string.IsNullOrEmpty(value)) return null;
 			if (System.IO.File.Exists(value)) return System.IO.File.ReadAllBytes(value);

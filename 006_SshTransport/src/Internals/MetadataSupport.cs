@@ -29,7 +29,7 @@ namespace SshTransport
 		/// <summary>Whether the provider's SQL keywords (ProviderConfig.GetKeywords) name a capability.</summary>
 		public bool MR(string capability)
 		{
-			foreach (string keyword in SecurityHelpers.ie(ProviderConfig.GetKeywords(), ','))
+			foreach (string keyword in SecurityHelpers.Split(ProviderConfig.GetKeywords(), ','))
 			{
 				if (PathHelpers.EqualsIgnoreCase(keyword.Trim(), capability)) return true;
 			}
@@ -154,7 +154,7 @@ namespace SshTransport
 		public static void Apply<T>(List<T> items, string pattern, Func<T, string> field)
 		{
 			if (pattern == null) return;
-			string regex = SecurityHelpers.mC(pattern);
+			string regex = SecurityHelpers.LikeToRegex(pattern);
 			items.RemoveAll(delegate(T item) { return !LikeMatcher.i(field(item), regex); });
 		}
 	}

@@ -43,7 +43,7 @@ namespace SshTransport
 		/// <summary>The client key: store type, store (a file or the key itself), password, subject.</summary>
 		public void P(int storeType, string store, string password, string subject)
 		{
-			session.SetCertificate(new HostKey(storeType, SecurityHelpers.mB(store), password, subject));
+			session.SetCertificate(new HostKey(storeType, SecurityHelpers.ReadSettingBytes(store), password, subject));
 		}
 
 		public void Mw(int value) { timeout = value; }
