@@ -43,13 +43,13 @@ namespace SshTransport
 
         public static bool IsGroupExchangeName(System.String name)
         {
-            bool result = ByteUtil.JS(name, AlgorithmNames.KexGroupExchangeSha1) || ByteUtil.JS(name, AlgorithmNames.KexGroupExchangeSha256);
+            bool result = ByteUtil.EqualsIgnoreCase(name, AlgorithmNames.KexGroupExchangeSha1) || ByteUtil.EqualsIgnoreCase(name, AlgorithmNames.KexGroupExchangeSha256);
             return result;
         }
 
         public static bool IsEcdhKeyExchangeName(System.String name)
         {
-            bool result = ByteUtil.JS(name, "ecdh-sha2-nistp256") || ByteUtil.JS(name, "ecdh-sha2-nistp384") || ByteUtil.JS(name, "ecdh-sha2-nistp521");
+            bool result = ByteUtil.EqualsIgnoreCase(name, "ecdh-sha2-nistp256") || ByteUtil.EqualsIgnoreCase(name, "ecdh-sha2-nistp384") || ByteUtil.EqualsIgnoreCase(name, "ecdh-sha2-nistp521");
             return result;
         }
 
@@ -287,7 +287,7 @@ namespace SshTransport
                     System.String name = requested[index];
                     for (System.Int32 candidate = 0; candidate < supported.Length; candidate++)
                     {
-                        skip = !ByteUtil.JS(name, supported[candidate]);
+                        skip = !ByteUtil.EqualsIgnoreCase(name, supported[candidate]);
                         if (!skip)
                         {
                             accepted.E(supported[candidate]);
@@ -298,7 +298,7 @@ namespace SshTransport
             }
             else
             {
-                skip = !ByteUtil.JS("none", supported[0]);
+                skip = !ByteUtil.EqualsIgnoreCase("none", supported[0]);
                 if (!skip && "compression".Equals(kind))
                 {
                     accepted.E("none");

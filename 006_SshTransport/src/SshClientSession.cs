@@ -151,12 +151,12 @@ namespace SshTransport {
 			caKey=key;
 			string[] algorithms=base.GetHostKeyAlgorithmArray();
 			PacketQueue list=new PacketQueue();
-			if(!ByteUtil.Gy(key)) {
+			if(!ByteUtil.IsNullOrEmpty(key)) {
 				list.Add("ssh-rsa-cert-v01@openssh.com");
 			}
 			for(int i=0;i<algorithms.Length;i++) {
 				string algorithm=algorithms[i];
-				if(!ByteUtil.JS(algorithm,"ssh-rsa-cert-v01@openssh.com")) {
+				if(!ByteUtil.EqualsIgnoreCase(algorithm,"ssh-rsa-cert-v01@openssh.com")) {
 					list.Add(algorithms[i]);
 				}
 			}
@@ -171,7 +171,7 @@ namespace SshTransport {
 		}
 		public string GetCompressionAlgorithms() {
 			string result;
-			if(ByteUtil.Gy(fingerprintHashAlgorithm)) {
+			if(ByteUtil.IsNullOrEmpty(fingerprintHashAlgorithm)) {
 				result=SshConstants.X?"SHA256":"MD5";
 			}
 			else {
@@ -605,11 +605,11 @@ namespace SshTransport {
 			string certSubject="";
 			string certIssuer="";
 			HostKey hostKey=null;
-			if(ByteUtil.JS(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
+			if(ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
 				System.Collections.Hashtable certInfo=ParseSignedHostKey(hostKeyBlob);
 				hostKey=new HostKey(10,(byte[])CollectionUtil.i(certInfo,"HostKey"),"","");
 				caKeyBlob=(byte[])CollectionUtil.i(certInfo,"CAKey");
-				certValid=ByteUtil.JS("true",(string)CollectionUtil.i(certInfo,"Result"));
+				certValid=ByteUtil.EqualsIgnoreCase("true",(string)CollectionUtil.i(certInfo,"Result"));
 			}
 			else if(SshTransportBase.IsX509Algorithm(ServerHostKeyAlgorithm)) {
 				hostKey=new HostKey(hostKeyBlob);
@@ -636,11 +636,11 @@ namespace SshTransport {
 					string[] fingerprints=ByteUtil.f(acceptedFingerprints,",",true,false);
 					for(int i=0;fingerprints!=null&&
 							i<fingerprints.Length;i++) {
-						accepted[0]|=ByteUtil.JS(fingerprint,fingerprints[i]);
+						accepted[0]|=ByteUtil.EqualsIgnoreCase(fingerprint,fingerprints[i]);
 					}
 				}
 				if(!accepted[0]) {
-					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.Gy(caKey)) {
+					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.IsNullOrEmpty(caKey)) {
 						if(ByteUtil.q(caKeyBlob,ParsePublicKey(caKey,null))) {
 							accepted[0]=true;
 						}
@@ -704,40 +704,40 @@ namespace SshTransport {
 			string[] algorithms=ByteUtil.f(list,",",true,true);
 			for(int i=0;i<algorithms.Length;i++) {
 				string algorithm=algorithms[i].Trim();
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-rsa"))&&this.GetHostKeyType()==1) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-rsa"))&&this.GetHostKeyType()==1) {
 					return "ssh-rsa";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-dss"))&&this.GetHostKeyType()==2) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-dss"))&&this.GetHostKeyType()==2) {
 					return "ssh-dss";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp256")||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp384")||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp256")||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp384")||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
 					byte[] keyBlob=GetHostKeyBlob();
 					SshPacket keyPacket=new SshPacket(keyBlob);
 					return keyPacket.xy();
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
 					return "ssh-ed448";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-ed25519"))&&this.GetHostKeyType()==4) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-ed25519"))&&this.GetHostKeyType()==4) {
 					return "ssh-ed25519";
 				}
-				if(ByteUtil.JS(algorithm,"x509v3-sign-rsa")&&this.GetHostKeyType()==1&&
+				if(ByteUtil.EqualsIgnoreCase(algorithm,"x509v3-sign-rsa")&&this.GetHostKeyType()==1&&
 						!GetCertificate().re()) {
 					return "x509v3-sign-rsa";
 				}
-				if(ByteUtil.JS(algorithm,"x509v3-sign-dss")&&this.GetHostKeyType()==2&&
+				if(ByteUtil.EqualsIgnoreCase(algorithm,"x509v3-sign-dss")&&this.GetHostKeyType()==2&&
 						!GetCertificate().re()) {
 					return "x509v3-sign-dss";
 				}
 			}
-			if(ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)) {
+			if(ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)) {
 				string message="Can not find a valid client signing algorithm.";
 				throw new SshException(1032,message);
 			}
@@ -826,7 +826,7 @@ namespace SshTransport {
 					Log("Attempting public key authentication.");
 					publicKey=SshConstants.k;
 					keyAlgorithm="";
-					if(!ByteUtil.Gy(signedCert)) {
+					if(!ByteUtil.IsNullOrEmpty(signedCert)) {
 						certAlgorithm=new string[1];
 						publicKey=ParsePublicKey(signedCert,certAlgorithm);
 						keyAlgorithm=certAlgorithm[0];
@@ -1138,7 +1138,7 @@ namespace SshTransport {
 		protected internal byte[] ParsePublicKey(string keyText,string[] algorithm) {
 			string[] parts;
 			try {
-				if(ByteUtil.Gy(keyText)) {
+				if(ByteUtil.IsNullOrEmpty(keyText)) {
 					return SshConstants.k;
 				}
 				parts=ByteUtil.f(keyText," ",true,false);
@@ -1220,8 +1220,8 @@ namespace SshTransport {
 					keyReader=new SshPacket(signatureBlob);
 					string signatureType=keyReader.xy();
 					byte[] signature=keyReader.xr();
-					string hashName=ByteUtil.JS(signatureType,"rsa-sha2-512")?"SHA512":
-						ByteUtil.JS(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
+					string hashName=ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-512")?"SHA512":
+						ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
 					if(!CryptoUtil.S(
 							(object)new System.Security.Cryptography.
 							RSAParameters() {

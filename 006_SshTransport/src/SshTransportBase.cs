@@ -849,7 +849,7 @@ namespace SshTransport
 				}
 				ignoreInvalidPackets = option.P();
 			}
-			else if (option.H("RecordLength") && !ByteUtil.Gy(option.U()))
+			else if (option.H("RecordLength") && !ByteUtil.IsNullOrEmpty(option.U()))
 			{
 				if (option.H())
 				{
@@ -889,7 +889,7 @@ namespace SshTransport
 				}
 				defaultChannelIdleTimeout = option.G();
 			}
-			else if (option.H("AcceptData") && !ByteUtil.Gy(option.U()))
+			else if (option.H("AcceptData") && !ByteUtil.IsNullOrEmpty(option.U()))
 			{
 				if (option.H())
 				{
@@ -1586,7 +1586,7 @@ namespace SshTransport
 				keyType = "";
 				if (keyParameters is System.Security.Cryptography.RSAParameters)
 				{
-					if (!ByteUtil.Gy(algorithm))
+					if (!ByteUtil.IsNullOrEmpty(algorithm))
 					{
 						keyType = algorithm;
 					}
@@ -1621,7 +1621,7 @@ namespace SshTransport
 				}
 				else
 				{
-					if (!ByteUtil.Gy(algorithm))
+					if (!ByteUtil.IsNullOrEmpty(algorithm))
 					{
 						keyType = algorithm;
 					}
@@ -2147,7 +2147,7 @@ namespace SshTransport
 			bool guessFollows = packet.E();
 			if (guessFollows)
 			{
-				if (!(ByteUtil.JS(KeyExchangeAlgorithm, remoteKex[0]) && ByteUtil.JS(ServerHostKeyAlgorithm, remoteHostKeys[0])))
+				if (!(ByteUtil.EqualsIgnoreCase(KeyExchangeAlgorithm, remoteKex[0]) && ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm, remoteHostKeys[0])))
 				{
 					KexGuessWrong = true;
 				}
@@ -2800,8 +2800,8 @@ namespace SshTransport
 		{
 			byte[] result;
 			bool usePublicKey =
-				ByteUtil.JS("ssh-rsa", algorithm) ||
-				ByteUtil.JS("ssh-dss", algorithm) ||
+				ByteUtil.EqualsIgnoreCase("ssh-rsa", algorithm) ||
+				ByteUtil.EqualsIgnoreCase("ssh-dss", algorithm) ||
 				this.GetHostKeyType() == 3 ||
 				this.GetHostKeyType() == 4;
 			if (usePublicKey)
@@ -2861,7 +2861,7 @@ namespace SshTransport
 			request.JK(channel.GetLocalId());
 			request.JK(channel.GetLocalWindow());
 			request.JK(channel.GetLocalMaxPacket());
-			if (ByteUtil.JS(channelType, "direct-tcpip") || ByteUtil.JS(channelType, "forwarded-tcpip"))
+			if (ByteUtil.EqualsIgnoreCase(channelType, "direct-tcpip") || ByteUtil.EqualsIgnoreCase(channelType, "forwarded-tcpip"))
 			{
 				request.Yn((String) extra[0]);
 				request.JK((int) extra[1]);
@@ -3112,7 +3112,7 @@ namespace SshTransport
 			{
 				for (int remoteIndex = 0; remoteIndex < remote.Length; remoteIndex++)
 				{
-					if (ByteUtil.JS(local[localIndex], remote[remoteIndex]))
+					if (ByteUtil.EqualsIgnoreCase(local[localIndex], remote[remoteIndex]))
 					{
 						return local[localIndex];
 					}
@@ -3333,7 +3333,7 @@ namespace SshTransport
 					int position = packet.i();
 					String requestName = packet.xy();
 					bool wantReply = packet.E();
-					if (ByteUtil.JS(requestName, "keepalive@openssh.com"))
+					if (ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com"))
 					{
 						if (wantReply)
 						{
@@ -3454,8 +3454,8 @@ namespace SshTransport
 					String requestName = packet.xy();
 					bool wantReply = packet.E();
 					bool[] success = new bool[1];
-					bool isKeepAlive = ByteUtil.JS(requestName, "keepalive@openssh.com");
-					if (puttyCompatible && ByteUtil.JS(requestName, "winadj@putty.projects.tartarus.org"))
+					bool isKeepAlive = ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com");
+					if (puttyCompatible && ByteUtil.EqualsIgnoreCase(requestName, "winadj@putty.projects.tartarus.org"))
 					{
 						rekeyThreshold = 0;
 					}
@@ -4106,13 +4106,13 @@ namespace SshTransport
 		protected internal static bool IsX509Algorithm(String algorithm)
 		{
 			bool retVal;
-			if (ByteUtil.Gy(algorithm))
+			if (ByteUtil.IsNullOrEmpty(algorithm))
 			{
 				retVal = false;
 			}
 			else
 			{
-				retVal = ByteUtil.JS(algorithm, "x509v3-sign-rsa") || ByteUtil.JS(algorithm, "x509v3-sign-dss");
+				retVal = ByteUtil.EqualsIgnoreCase(algorithm, "x509v3-sign-rsa") || ByteUtil.EqualsIgnoreCase(algorithm, "x509v3-sign-dss");
 			}
 			return retVal;
 		}

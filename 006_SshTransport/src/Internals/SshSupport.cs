@@ -7,13 +7,13 @@ namespace SshTransport
 {
 	/// <summary>
 	/// Text, list and byte helpers of the SSH layer: name lists (b, f, JO split; dd, V, r join),
-	/// case-insensitive names (JS), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
+	/// case-insensitive names (EqualsIgnoreCase), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
 	/// (K), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
 	/// </summary>
 	internal static partial class ByteUtil
 	{
-		public static bool JS(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool Gy(string value) { return string.IsNullOrEmpty(value); }
+		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 
 		/// <summary>Splits a name list at the separator; an empty text gives no names.</summary>
 		public static string[] JO(string value, string separator)
@@ -51,7 +51,7 @@ namespace SshTransport
 		/// <summary>True when the list holds the name.</summary>
 		public static bool Jr(string[] values, string name)
 		{
-			foreach (string value in values) if (JS(value, name)) return true;
+			foreach (string value in values) if (EqualsIgnoreCase(value, name)) return true;
 			return false;
 		}
 
