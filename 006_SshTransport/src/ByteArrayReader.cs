@@ -81,7 +81,7 @@ namespace SshTransport
 
 		public override int ReadRaw(byte[] target, int offset, int count)
 		{
-			ArrayUtil.O(data, position + 1, target, offset, count);
+			ArrayUtil.Copy(data, position + 1, target, offset, count);
 			position += count;
 			return count;
 		}

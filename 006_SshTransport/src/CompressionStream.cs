@@ -93,7 +93,7 @@ namespace SshTransport
         public void GrowBuffer()
         {
             byte[] larger = new byte[Data.Length * 2];
-            BufferCopy.i(Data, 0, larger, 0, Data.Length);
+            BufferCopy.Copy(Data, 0, larger, 0, Data.Length);
             Data = larger;
             FlushThreshold = Data.Length - 20;
         }
@@ -154,7 +154,7 @@ namespace SshTransport
                 BitCount -= 8;
             }
             count = System.Math.Min(count, WritePosition - ReadPosition);
-            BufferCopy.i(Data, ReadPosition, buffer, offset, count);
+            BufferCopy.Copy(Data, ReadPosition, buffer, offset, count);
             ReadPosition += count;
             skip = !(ReadPosition == WritePosition);
             if (!skip)

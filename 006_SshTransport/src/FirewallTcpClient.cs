@@ -895,7 +895,7 @@ namespace SshTransport
 				{
 					// When an idle limit (bzf) is set, the connection is closed once bzg + bzf * M
 					// is reached.
-					long remaining = bzg + bzf * M - ArrayUtil.U();
+					long remaining = bzg + bzf * M - ArrayUtil.NowMillis();
 					if (remaining <= 0L)
 					{
 						OpenConnection(false, false);
@@ -1349,7 +1349,7 @@ namespace SshTransport
 				{
 					// The given range is copied. A null array stores the shared empty value.
 					firewallData = new byte[length];
-					ArrayUtil.O(data, offset, firewallData, 0, length);
+					ArrayUtil.Copy(data, offset, firewallData, 0, length);
 				}
 			}
 		}
@@ -2626,8 +2626,8 @@ namespace SshTransport
 			request[1] = 1;
 			request[2] = (byte)(remotePort >> 8);
 			request[3] = (byte)(remotePort & 255);
-			ArrayUtil.O(address, 1, request, 4, 4);
-			ArrayUtil.O(user, 0, request, 8, user.Length);
+			ArrayUtil.Copy(address, 1, request, 4, 4);
+			ArrayUtil.Copy(user, 0, request, 8, user.Length);
 			request[request.Length - 1] = 0;
 			WriteBytes(request);
 		}
@@ -2681,9 +2681,9 @@ namespace SshTransport
 				request[3] = (byte)(remotePort & 255);
 				request[4] = request[5] = request[6] = 0;
 				request[7] = 1;
-				ArrayUtil.O(user, 0, request, 8, user.Length);
+				ArrayUtil.Copy(user, 0, request, 8, user.Length);
 				request[8 + user.Length] = 0;
-				ArrayUtil.O(address, 2, request, 9 + user.Length, addressLength - 2);
+				ArrayUtil.Copy(address, 2, request, 9 + user.Length, addressLength - 2);
 				request[request.Length - 1] = 0;
 				WriteBytes(request);
 			}
@@ -2710,9 +2710,9 @@ namespace SshTransport
 			byte[] request = new byte[3 + user.Length + password.Length];
 			request[0] = 1;
 			request[1] = (byte)user.Length;
-			ArrayUtil.O(user, 0, request, 2, user.Length);
+			ArrayUtil.Copy(user, 0, request, 2, user.Length);
 			request[2 + user.Length] = (byte)password.Length;
-			ArrayUtil.O(password, 0, request, 3 + user.Length, password.Length);
+			ArrayUtil.Copy(password, 0, request, 3 + user.Length, password.Length);
 			WriteBytes(request);
 		}
 
@@ -2752,7 +2752,7 @@ namespace SshTransport
 				address = new byte[length + 2];
 				address[0] = 3;
 				address[1] = length;
-				ArrayUtil.O(ByteUtil.KK(host), 0, address, 2, length);
+				ArrayUtil.Copy(ByteUtil.KK(host), 0, address, 2, length);
 			}
 			return address;
 		}
@@ -2792,7 +2792,7 @@ namespace SshTransport
 			request[0] = 5;
 			request[1] = 1;
 			request[2] = 0;
-			ArrayUtil.O(address, 0, request, 3, length);
+			ArrayUtil.Copy(address, 0, request, 3, length);
 			request[3 + length] = (byte)(remotePort >> 8);
 			request[4 + length] = (byte)(remotePort & 255);
 			WriteBytes(request);
@@ -2808,7 +2808,7 @@ namespace SshTransport
 			request[0] = 5;
 			request[1] = 2;
 			request[2] = 0;
-			ArrayUtil.O(address, 0, request, 3, length);
+			ArrayUtil.Copy(address, 0, request, 3, length);
 			request[3 + length] = 0;
 			request[4 + length] = 0;
 			WriteBytes(request);
@@ -3300,14 +3300,14 @@ namespace SshTransport
 					{
 						// The deadline is in milliseconds. For example, a 20 s timeout gives now +
 						// 20000.
-						long deadline = ArrayUtil.U() + timeout * 1000;
+						long deadline = ArrayUtil.NowMillis() + timeout * 1000;
 						int startState = state;
 						// The loop waits until the handshake finishes or the connection state
 						// changes. A drop to 0 means the peer closed, and the TLS client's own
 						// error is rethrown when it has one.
 						while (handshakeState != 3 && state == startState)
 						{
-							WaitWithTimeout((int)(deadline - ArrayUtil.U()));
+							WaitWithTimeout((int)(deadline - ArrayUtil.NowMillis()));
 						}
 						if (state == 0)
 						{

@@ -151,7 +151,7 @@ namespace SshTransport
             if (qop.Length > 0 && !cnonce.StartsWith("*"))
             {
                 cnonce = qop + algorithm + realm + nonce
-                    + opaque + ArrayUtil.U();
+                    + opaque + ArrayUtil.NowMillis();
                 cnonce = HashHex(6, cnonce);
                 nc = 0;
             }

@@ -126,7 +126,7 @@ namespace SshTransport
 		{
 			// The deadline is the current time plus GetTimeout multiplied by 1000; the timeout fires
 			// only when GetTimeout is positive, so zero waits without limit.
-			long num = ArrayUtil.U() + 1000 * this.socket.GetTimeout();
+			long num = ArrayUtil.NowMillis() + 1000 * this.socket.GetTimeout();
 			bool flag;
 			while (!this.receiver.HasPendingPackets())
 			{
@@ -134,7 +134,7 @@ namespace SshTransport
 				{
 					throw LocalizedMessages.CreateException("Receiving", "The received data could not be parsed.", new object[0]);
 				}
-				long num2 = ArrayUtil.U();
+				long num2 = ArrayUtil.NowMillis();
 				if (num2 > num && this.socket.GetTimeout() > 0)
 				{
 					// The socket is flushed before the timeout is thrown so no stale reply is read

@@ -754,7 +754,7 @@ namespace SshTransport
         case 1:
           byte[] res = new byte[data.Size];
 
-          ArrayUtil.O(row.NullBitmap, data.Offset, res, 0, data.Size);
+          ArrayUtil.Copy(row.NullBitmap, data.Offset, res, 0, data.Size);
 
           return res;
         case 17:

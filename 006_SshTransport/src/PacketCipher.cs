@@ -48,7 +48,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
     poly1305.b(packetLengthBytes);
     int result = 0;
     if (aadDest != null) {
-      BufferCopy.i(packetLengthBytes, 0, aadDest, aadDestIndex, 4);
+      BufferCopy.Copy(packetLengthBytes, 0, aadDest, aadDestIndex, 4);
     } else {
       result = ByteUtil.j(packetLengthBytes, 0, 4);
     }
@@ -86,7 +86,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
           // before the copy below.
           ReadPacketLength(src, index, aad, src, index);
         }
-        BufferCopy.i(src, index, transformedData, 0, transformedData.Length);
+        BufferCopy.Copy(src, index, transformedData, 0, transformedData.Length);
         TransformPacket(aad, transformedData, dest, destIndex);
       } catch (Exception e) {
         string msg = "Packet " + (isEncryption ? "encryption" : "decryption") + " failed: " + SshException.j(e);
@@ -106,8 +106,8 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
   private void TransformPacket(byte[] aad, byte[] src, byte[] dest, int destIndex) {
     int length = src.Length;
     byte[] seqNum = new byte[4];
-    BufferCopy.i(src, 0, seqNum, 0, seqNum.Length);
-    BufferCopy.i(src, 0, dest, destIndex, 4);
+    BufferCopy.Copy(src, 0, seqNum, 0, seqNum.Length);
+    BufferCopy.Copy(src, 0, dest, destIndex, 4);
     destIndex += 4;
     int tagSize = (cryptoProvider.V()/8);
     CipherTransform s = null;
@@ -119,15 +119,15 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
       cryptoProvider.U(seqNum);
       cryptoProvider.xs(aad);
       byte[] tag = new byte[tagSize];
-      BufferCopy.i(src, (length - tagSize), tag, 0, tagSize);
+      BufferCopy.Copy(src, (length - tagSize), tag, 0, tagSize);
       cryptoProvider.X(tag);
       s = (CipherTransform) cryptoProvider.CreateDecryptor();
     }
     byte[] buffer = s.TransformFinalBlock(src, 4, length - 4 - tagSize);
-    BufferCopy.i(buffer, 0, dest, destIndex, buffer.Length);
+    BufferCopy.Copy(buffer, 0, dest, destIndex, buffer.Length);
     if (isEncryption) {
       byte[] tagOut = s.MB();
-      BufferCopy.i(tagOut, 0, dest, destIndex + buffer.Length, tagOut.Length);
+      BufferCopy.Copy(tagOut, 0, dest, destIndex + buffer.Length, tagOut.Length);
     }
     // The sequence counter advances after every packet, so both sides must process packets in the
     // same order.

@@ -232,7 +232,7 @@ namespace SshTransport
 
 		private void CompactBuffer(int start, int length)
 		{
-			ArrayUtil.O(this.buffer, start, this.buffer, 0, length);
+			ArrayUtil.Copy(this.buffer, start, this.buffer, 0, length);
 			this.bufferLength = length;
 		}
 
@@ -248,7 +248,7 @@ namespace SshTransport
 			{
 				array = this.bufferPool.O(packetLength);
 			}
-			ArrayUtil.O(originalBuffer, offsetInBuffer, array, 0, packetLength);
+			ArrayUtil.Copy(originalBuffer, offsetInBuffer, array, 0, packetLength);
 			return array;
 		}
 
@@ -260,7 +260,7 @@ namespace SshTransport
 				// The first buffer takes the full length of the incoming array even when count is
 				// smaller.
 				this.buffer = new byte[data.Length];
-				ArrayUtil.O(data, offset, this.buffer, 0, count);
+				ArrayUtil.Copy(data, offset, this.buffer, 0, count);
 				this.bufferLength = count;
 			}
 			else
@@ -270,14 +270,14 @@ namespace SshTransport
 				flag = (this.bufferLength + count < this.buffer.Length);
 				if (flag)
 				{
-					ArrayUtil.O(data, offset, this.buffer, this.bufferLength, count);
+					ArrayUtil.Copy(data, offset, this.buffer, this.bufferLength, count);
 					this.bufferLength += count;
 				}
 				else
 				{
 					byte[] destinationArray = new byte[this.bufferLength + count];
-					ArrayUtil.O(this.buffer, 0, destinationArray, 0, this.bufferLength);
-					ArrayUtil.O(data, offset, destinationArray, this.bufferLength, count);
+					ArrayUtil.Copy(this.buffer, 0, destinationArray, 0, this.bufferLength);
+					ArrayUtil.Copy(data, offset, destinationArray, this.bufferLength, count);
 					this.buffer = destinationArray;
 					this.bufferLength = this.buffer.Length;
 				}

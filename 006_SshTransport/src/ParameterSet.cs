@@ -41,7 +41,7 @@ namespace SshTransport
 			if (NullBitmap != null)
 			{
 				copy.NullBitmap = new byte[NullBitmap.Length];
-				ArrayUtil.O(NullBitmap, 0, copy.NullBitmap, 0, NullBitmap.Length);
+				ArrayUtil.Copy(NullBitmap, 0, copy.NullBitmap, 0, NullBitmap.Length);
 			}
 			if (Parameters != null)
 			{

@@ -222,7 +222,7 @@ namespace SshTransport {
 				return;
 			}
 			if(this.GetMaxRetryCount()<=0||this.retryCount<this.GetMaxRetryCount()) {
-				if(BufferCopy.r()<nextRetryTime) {
+				if(BufferCopy.UnixTimeMillis()<nextRetryTime) {
 					return;
 				}
 				try {
@@ -249,7 +249,7 @@ namespace SshTransport {
 								"MaxRetryCount reached.");
 						}
 					}
-					nextRetryTime=BufferCopy.r()+retryInterval*1000;
+					nextRetryTime=BufferCopy.UnixTimeMillis()+retryInterval*1000;
 					reconnecting=false;
 				}
 			}

@@ -589,7 +589,7 @@ namespace SshTransport
 					System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
 					SshSessionChannel channel;
 					PacketQueue idleChannels = new PacketQueue();
-					long now = BufferCopy.r();
+					long now = BufferCopy.UnixTimeMillis();
 					while (keys.MoveNext())
 					{
 						channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
@@ -624,11 +624,11 @@ namespace SshTransport
 		// sends a keep-alive request if one is due
 		private void SendKeepAliveIfDue()
 		{
-			if (sendingKeepAlive || !(BufferCopy.r() > keepAliveDeadline))
+			if (sendingKeepAlive || !(BufferCopy.UnixTimeMillis() > keepAliveDeadline))
 			{
 				return;
 			}
-			keepAliveDeadline = BufferCopy.r() + GetKeepAliveInterval() * 1000;
+			keepAliveDeadline = BufferCopy.UnixTimeMillis() + GetKeepAliveInterval() * 1000;
 			sendingKeepAlive = true;
 			keepAliveCount++;
 
@@ -1056,7 +1056,7 @@ namespace SshTransport
 					compressedLength = 0;
 					if (!compressorInitialized)
 					{
-						BufferCopy.i(ZlibHeader, 0, compressBuffer, 0, ZlibHeader.Length);
+						BufferCopy.Copy(ZlibHeader, 0, compressBuffer, 0, ZlibHeader.Length);
 						compressedLength += ZlibHeader.Length;
 						compressorInitialized = true;
 					}
@@ -1080,7 +1080,7 @@ namespace SshTransport
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
-						BufferCopy.i(compressBuffer, 0, output, 5, payloadLength - 5);
+						BufferCopy.Copy(compressBuffer, 0, output, 5, payloadLength - 5);
 					}
 					else
 					{
@@ -1098,7 +1098,7 @@ namespace SshTransport
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
-						BufferCopy.i(compressBuffer, 0, output, 5, payloadLength - 5);
+						BufferCopy.Copy(compressBuffer, 0, output, 5, payloadLength - 5);
 					}
 					else
 					{
@@ -1112,7 +1112,7 @@ namespace SshTransport
 						outgoingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 						outgoingMac.TransformBlock(output, 0, totalLength, output, 0);
 						outgoingMac.TransformFinalBlock(new byte[0], 0, 0);
-						BufferCopy.i(CryptoUtil.K(outgoingMac), 0, output, totalLength, outgoingMacLength);
+						BufferCopy.Copy(CryptoUtil.K(outgoingMac), 0, output, totalLength, outgoingMacLength);
 					}
 					if (outgoingCipher != null)
 					{
@@ -1653,7 +1653,7 @@ namespace SshTransport
 			channel.ConsumeRemoteWindow(count);
 			if (channel.GetChannelFlags() > 0)
 			{
-				channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+				channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 			}
 		}
 
@@ -2357,7 +2357,7 @@ namespace SshTransport
 				data.r(SessionId);
 				digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
 				filled = System.Math.Min(digest.Length, length);
-				BufferCopy.i(digest, 0, key, 0, filled);
+				BufferCopy.Copy(digest, 0, key, 0, filled);
 				while (filled < key.Length)
 				{
 					data = new SshPacket();
@@ -2365,7 +2365,7 @@ namespace SshTransport
 					data.r(hash);
 					data.X(key, 0, filled);
 					digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
-					BufferCopy.i(digest, 0, key, filled, System.Math.Min(length - filled, digest.Length));
+					BufferCopy.Copy(digest, 0, key, filled, System.Math.Min(length - filled, digest.Length));
 					filled += digest.Length;
 				}
 
@@ -2699,7 +2699,7 @@ namespace SshTransport
 				keyStream = new byte[blocks * counter.Length];
 				for (index = 0; index < blocks; index++)
 				{
-					BufferCopy.i(counter, 0, keyStream, counter.Length * index, counter.Length);
+					BufferCopy.Copy(counter, 0, keyStream, counter.Length * index, counter.Length);
 					IncrementCounter(counter);
 				}
 
@@ -3251,7 +3251,7 @@ namespace SshTransport
 		protected internal virtual bool ProcessMessage(SshPacket packet)
 		{
 			SshSessionChannel channel = null;
-			keepAliveDeadline = BufferCopy.r() + GetKeepAliveInterval() * 1000;
+			keepAliveDeadline = BufferCopy.UnixTimeMillis() + GetKeepAliveInterval() * 1000;
 			keepAliveCount = 0;
 			if (this.RekeyPending && GetMessageType(packet) == 20)
 			{
@@ -3359,7 +3359,7 @@ namespace SshTransport
 						if (GetDefaultChannelIdleTimeout() > 0)
 						{
 							channel.SetChannelFlags(GetDefaultChannelIdleTimeout());
-							channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+							channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 						}
 					}
 					catch (SshException error)
@@ -3394,7 +3394,7 @@ namespace SshTransport
 					{
 						if (channel.GetChannelFlags() > 0)
 						{
-							channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+							channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 						}
 						if (channel.GetPendingLength() > 0)
 						{
@@ -3543,7 +3543,7 @@ namespace SshTransport
 			String message;
 			try
 			{
-				BufferCopy.i(data, offset, inBuffer, inRead, count);
+				BufferCopy.Copy(data, offset, inBuffer, inRead, count);
 			}
 			catch (Exception copyError)
 			{
@@ -3651,7 +3651,7 @@ namespace SshTransport
 						if (inPacketLength > inBuffer.Length)
 						{
 							grown = new byte[inPacketLength];
-							BufferCopy.i(inBuffer, 0, grown, 0, inRead);
+							BufferCopy.Copy(inBuffer, 0, grown, 0, inRead);
 							inBuffer = grown;
 						}
 						inState = 2;
@@ -3681,7 +3681,7 @@ namespace SshTransport
 					if (incomingMacLength > 0)
 					{
 						count = Math.Min(remaining, incomingMacLength - inMacIndex);
-						BufferCopy.i(data, offset, inMac, inMacIndex, count);
+						BufferCopy.Copy(data, offset, inMac, inMacIndex, count);
 						inMacIndex += count;
 						offset += count;
 						remaining -= count;
@@ -3826,7 +3826,7 @@ namespace SshTransport
 		private byte[] MaskPassword(byte[] data, int start)
 		{
 			byte[] copy = new byte[data.Length];
-			BufferCopy.i(data, 0, copy, 0, copy.Length);
+			BufferCopy.Copy(data, 0, copy, 0, copy.Length);
 
 			SshPacket reader = new SshPacket(copy);
 			reader.Yb(start);

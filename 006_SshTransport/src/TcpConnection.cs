@@ -803,7 +803,7 @@ namespace SshTransport
             length -= sent;
             lock(bza)
             {
-              cod = ArrayUtil.U();
+              cod = ArrayUtil.NowMillis();
               coa += sent;
             }
             if(!wait)
@@ -937,7 +937,7 @@ namespace SshTransport
             bool bound = false;
             // Tries local ports starting at a random value from 512 to 811 and going upward, and
             // stops below 1000. Each port that is in use is skipped.
-            q = 512 + (int)(ArrayUtil.U() % 300);
+            q = 512 + (int)(ArrayUtil.NowMillis() % 300);
             while((bound == false) && (q < 1000))
             {
               try

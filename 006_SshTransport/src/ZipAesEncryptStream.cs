@@ -64,7 +64,7 @@ namespace SshTransport {
 					{
 						fill = length;
 					}
-					ArrayUtil.O(data, offset, buffer, this.bufferedCount, fill);
+					ArrayUtil.Copy(data, offset, buffer, this.bufferedCount, fill);
 					this.bufferedCount += fill;
 					if (this.bufferedCount == 16)
 					{
@@ -87,7 +87,7 @@ namespace SshTransport {
 						Authenticator.TransformBlock(block, 0, block.Length, block, 0);
 						Output.Write(block, 0, block.Length);
 					}
-					ArrayUtil.O(data, offset + whole, buffer, 0, length % 16);
+					ArrayUtil.Copy(data, offset + whole, buffer, 0, length % 16);
 					this.bufferedCount = length % 16;
 				}
 			}

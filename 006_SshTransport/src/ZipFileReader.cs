@@ -193,12 +193,12 @@ namespace SshTransport {
 				{
 					throw new CryptoWrapException(101, "Unexpected end to extra data.");
 				}
-				ArrayUtil.O(data, offset + 4, field, 0, field.Length);
+				ArrayUtil.Copy(data, offset + 4, field, 0, field.Length);
 				if (remove)
 				{
 					ExtraData = new byte[data.Length - (field.Length + 4)];
-					ArrayUtil.O(data, 0, ExtraData, 0, offset);
-					ArrayUtil.O(data, offset + 4 + field.Length, ExtraData, offset, ExtraData.Length - offset);
+					ArrayUtil.Copy(data, 0, ExtraData, 0, offset);
+					ArrayUtil.Copy(data, offset + 4 + field.Length, ExtraData, offset, ExtraData.Length - offset);
 				}
 				return field;
 			}

@@ -119,7 +119,7 @@ namespace SshTransport
 		protected internal void T()
 		{
 			if (maxTransferRate <= 0 || cod == 0) return;
-			long elapsed = ArrayUtil.U() - cod;
+			long elapsed = ArrayUtil.NowMillis() - cod;
 			long due = coa * 1000 / maxTransferRate;
 			if (due > elapsed && due - elapsed < 10000) Thread.Sleep((int)(due - elapsed));
 			coa = 0;
@@ -385,7 +385,7 @@ namespace SshTransport
 		/// <summary>Paces the sender (count bytes just went out).</summary>
 		public void S(int count) { if (count == 0) Thread.Sleep(0); }
 		/// <summary>Starts the timed wait.</summary>
-		public void H() { k = ArrayUtil.U(); f = bzh != null; }
+		public void H() { k = ArrayUtil.NowMillis(); f = bzh != null; }
 		/// <summary>Whether the built-in TLS is chosen (no platform provider).</summary>
 		public bool l() { return !byw; }
 		public int m() { return bzd; }
@@ -402,7 +402,7 @@ namespace SshTransport
 
 		private void CheckTimeout()
 		{
-			if (bzd > 0 && k != 0L && ArrayUtil.U() - k > bzd * M)
+			if (bzd > 0 && k != 0L && ArrayUtil.NowMillis() - k > bzd * M)
 			{
 				k = 0L;
 				throw new ConnectionException(301, "Timeout.");
@@ -413,7 +413,7 @@ namespace SshTransport
 		public void LC(int count) { lock (bza) Monitor.PulseAll(bza); }
 		public void LR() { lock (bza) Monitor.PulseAll(bza); }
 		/// <summary>The connection is up: the idle clock starts.</summary>
-		public void q() { bzg = ArrayUtil.U(); }
+		public void q() { bzg = ArrayUtil.NowMillis(); }
 		public void LS() { bze = true; }
 		/// <summary>Whether a timed wait also runs the queued events (f).</summary>
 		public void O(bool value) { f = value; }
@@ -423,7 +423,7 @@ namespace SshTransport
 		/// <summary>Raises an error event for the error.</summary>
 		public void j(ConnectionException error) { if (error != null) ReportError(error.O(), error.y()); }
 		/// <summary>Trace of bytes that came in (1) or went out.</summary>
-		public void E(int direction, byte[] data, int offset, int count) { bzg = ArrayUtil.U(); }
+		public void E(int direction, byte[] data, int offset, int count) { bzg = ArrayUtil.NowMillis(); }
 		public string T() { return uiCulture; }
 		public string c() { return culture; }
 

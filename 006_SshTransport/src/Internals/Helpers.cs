@@ -125,12 +125,12 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// O copies array ranges; U gives the current time in milliseconds.
+	/// Copy copies array ranges; NowMillis gives the current time in milliseconds.
 	/// </summary>
 	internal static class ArrayUtil
 	{
-		public static void O(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
-		public static long U() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+		public static void Copy(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static long NowMillis() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
 	internal static partial class CryptoUtil

@@ -141,11 +141,11 @@ namespace SshTransport
 		public static void j(object syncRoot) { Monitor.PulseAll(syncRoot); }
 	}
 
-	/// <summary>Array copy (i) and the millisecond clock (r).</summary>
+	/// <summary>Array copy (Copy) and the millisecond clock (UnixTimeMillis).</summary>
 	internal static class BufferCopy
 	{
-		public static void i(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
-		public static long r() { return ByteUtil.G(); }
+		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static long UnixTimeMillis() { return ByteUtil.G(); }
 	}
 
 	/// <summary>
