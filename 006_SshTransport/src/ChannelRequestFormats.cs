@@ -8,27 +8,27 @@ namespace SshTransport
         private static System.Collections.Hashtable Formats = new System.Collections.Hashtable();
 
         static ChannelRequestFormats() {
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminaltype", "%s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminalwidthcharacters", "%s,i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminalheightrows", "%s,i,i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminalwidthpixels", "%s,i,i,i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminalheightpixels", "%s,i,i,i,i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "pty-req:terminalmodes", "%s,i,i,i,i,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "x11-req:singleconnection", "%f");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "x11-req:x11authprotocol", "%f,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "x11-req:x11authcookie", "%f,s,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "x11-req:x11screennumber", "%f,s,s,i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "env:variablename", "%s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "env:variablevalue", "%s,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exec:command", "%s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exit-status:status", "%i");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exit-signal:signalName", "%s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exit-signal:coreDumped", "%s,f");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exit-signal:errorMessage", "%s,f,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "exit-signal:language", "%s,f,s,s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "subsystem:subsystem", "%s");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "xon-xoff:clientcando", "%f");
-            CollectionUtil.n(ChannelRequestFormats.Formats, "signal:signalname", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminaltype", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminalwidthcharacters", "%s,i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminalheightrows", "%s,i,i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminalwidthpixels", "%s,i,i,i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminalheightpixels", "%s,i,i,i,i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "pty-req:terminalmodes", "%s,i,i,i,i,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "x11-req:singleconnection", "%f");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "x11-req:x11authprotocol", "%f,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "x11-req:x11authcookie", "%f,s,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "x11-req:x11screennumber", "%f,s,s,i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "env:variablename", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "env:variablevalue", "%s,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exec:command", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exit-status:status", "%i");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exit-signal:signalName", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exit-signal:coreDumped", "%s,f");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exit-signal:errorMessage", "%s,f,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "exit-signal:language", "%s,f,s,s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "subsystem:subsystem", "%s");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "xon-xoff:clientcando", "%f");
+            CollectionUtil.Put(ChannelRequestFormats.Formats, "signal:signalname", "%s");
         }
 
         public static System.String BytesToText(System.Byte[] data)

@@ -607,9 +607,9 @@ namespace SshTransport {
 			HostKey hostKey=null;
 			if(ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
 				System.Collections.Hashtable certInfo=ParseSignedHostKey(hostKeyBlob);
-				hostKey=new HostKey(10,(byte[])CollectionUtil.i(certInfo,"HostKey"),"","");
-				caKeyBlob=(byte[])CollectionUtil.i(certInfo,"CAKey");
-				certValid=ByteUtil.EqualsIgnoreCase("true",(string)CollectionUtil.i(certInfo,"Result"));
+				hostKey=new HostKey(10,(byte[])CollectionUtil.Get(certInfo,"HostKey"),"","");
+				caKeyBlob=(byte[])CollectionUtil.Get(certInfo,"CAKey");
+				certValid=ByteUtil.EqualsIgnoreCase("true",(string)CollectionUtil.Get(certInfo,"Result"));
 			}
 			else if(SshTransportBase.IsX509Algorithm(ServerHostKeyAlgorithm)) {
 				hostKey=new HostKey(hostKeyBlob);
@@ -1170,9 +1170,9 @@ namespace SshTransport {
 		protected internal System.Collections.Hashtable ParseSignedHostKey(byte[] certBlob) {
 			System.Collections.Hashtable result=
 				new System.Collections.Hashtable();
-			CollectionUtil.n(result,"HostKey",certBlob);
-			CollectionUtil.n(result,"CAKey",SshConstants.k);
-			CollectionUtil.n(result,"Result","True");
+			CollectionUtil.Put(result,"HostKey",certBlob);
+			CollectionUtil.Put(result,"CAKey",SshConstants.k);
+			CollectionUtil.Put(result,"Result","True");
 			try {
 				SshPacket reader=new SshPacket(certBlob);
 				string certType=reader.xy();
@@ -1202,15 +1202,15 @@ namespace SshTransport {
 					parts[3]=FormatUnixTime(validBefore);
 					parts[4]=").";
 					Log(string.Concat(parts));
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else if(certKind!=2) {
 					Log("The server host key certificate is not a host certificate.");
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else if(principals.Length>0&&!PrincipalsContain(principals,GetConnectionString())) {
 					Log("The server host key certificate is not valid for this host.");
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else {
 					int signedLength=reader.i();
@@ -1228,21 +1228,21 @@ namespace SshTransport {
 								Exponent=caExponent,Modulus=caModulus
 							},signature,signedBytes,hashName)) {
 						Log("Failed to verify signed host key.");
-						CollectionUtil.n(result,"Result","False");
+						CollectionUtil.Put(result,"Result","False");
 					}
 				}
 				SshPacket hostKeyPacket=new SshPacket();
 				hostKeyPacket.Yn("ssh-rsa");
 				hostKeyPacket.YE(exponent);
 				hostKeyPacket.YE(modulus);
-				CollectionUtil.n(result,"HostKey",hostKeyPacket.O());
-				CollectionUtil.n(result,"CAKey",signatureKey);
+				CollectionUtil.Put(result,"HostKey",hostKeyPacket.O());
+				CollectionUtil.Put(result,"CAKey",signatureKey);
 			}
 			catch(Exception ex) {
 				Log(
 					"Failed to parse signed host key: "+
 					SshException.j(ex));
-				CollectionUtil.n(result,"Result","False");
+				CollectionUtil.Put(result,"Result","False");
 			}
 			return result;
 		}
@@ -1314,7 +1314,7 @@ namespace SshTransport {
 			}
 			ServiceAccepted=false;
 			System.Collections.Hashtable channels=GetChannels();
-			System.Collections.IEnumerator keys=CollectionUtil.G(channels);
+			System.Collections.IEnumerator keys=CollectionUtil.GetKeys(channels);
 			while(keys.MoveNext()) {
 				channels.Remove((string)keys.Current);
 			}

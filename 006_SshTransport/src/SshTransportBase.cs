@@ -586,13 +586,13 @@ namespace SshTransport
 				System.Threading.Monitor.Enter(monitor = dnx);
 				try
 				{
-					System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
+					System.Collections.IEnumerator keys = CollectionUtil.GetKeys(Channels);
 					SshSessionChannel channel;
 					PacketQueue idleChannels = new PacketQueue();
 					long now = BufferCopy.UnixTimeMillis();
 					while (keys.MoveNext())
 					{
-						channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 						if (channel != null && channel.GetChannelFlags() > 0 && channel.GetByteCounter() > 0 && now > channel.GetByteCounter())
 						{
 							// enqueue the channel to be closed
@@ -1134,7 +1134,7 @@ namespace SshTransport
 					try
 					{
 						sending = false;
-						CollectionUtil.j(dnx);
+						CollectionUtil.PulseAll(dnx);
 					}
 					finally
 					{
@@ -1189,7 +1189,7 @@ namespace SshTransport
 				{
 					throw blockedError;
 				}
-				CollectionUtil.j(dnx);
+				CollectionUtil.PulseAll(dnx);
 			}
 			finally
 			{
@@ -1220,7 +1220,7 @@ namespace SshTransport
 				}
 				base.Io();
 				Closing = false;
-				CollectionUtil.j(dnx);
+				CollectionUtil.PulseAll(dnx);
 			}
 			finally
 			{
@@ -1782,10 +1782,10 @@ namespace SshTransport
 				SshSessionChannel channel;
 				if (error.G() == 135)
 				{
-					keys = CollectionUtil.G(Channels);
+					keys = CollectionUtil.GetKeys(Channels);
 					while (keys.MoveNext())
 					{
-						channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 						channel.SetPendingRequests(channel.GetPendingRequests() | 4);
 					}
 					blockedOutput.O(data, ct(), count - ct());
@@ -1832,7 +1832,7 @@ namespace SshTransport
 				finally
 				{
 					awaitingReply = false;
-					CollectionUtil.j(dnx);
+					CollectionUtil.PulseAll(dnx);
 				}
 			}
 			finally
@@ -2915,7 +2915,7 @@ namespace SshTransport
 		public virtual SshSessionChannel CreateChannel(String channelType)
 		{
 			int index = CurrentChannelIndex;
-			while (CollectionUtil.i(Channels, String.Concat(index)) != null)
+			while (CollectionUtil.Get(Channels, String.Concat(index)) != null)
 			{
 				index = (index + 1) % this.GetMaxChannelCount();
 				if (index == CurrentChannelIndex)
@@ -2928,7 +2928,7 @@ namespace SshTransport
 			Log("Attempting to open \"" + channelType + "\" channel [" + index + "].");
 			SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 			channel.SetLocal(index, maxWindowSize, maxPacketSize);
-			CollectionUtil.n(Channels, String.Concat(index), channel);
+			CollectionUtil.Put(Channels, String.Concat(index), channel);
 			SshSessionChannel retVal = channel;
 			return retVal;
 		}
@@ -2939,7 +2939,7 @@ namespace SshTransport
 		protected internal virtual void HandleChannelOpen(SshPacket packet)
 		{
 			int index = CurrentChannelIndex;
-			while (CollectionUtil.i(Channels, String.Concat(index)) != null)
+			while (CollectionUtil.Get(Channels, String.Concat(index)) != null)
 			{
 				index = (index + 1) % this.GetMaxChannelCount();
 				if (index == CurrentChannelIndex)
@@ -2969,7 +2969,7 @@ namespace SshTransport
 				SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 				channel.SetLocal(CurrentChannelIndex, 1048576, 16384);
 				channel.SetRemote(remoteId, remoteWindow, remoteMaxPacket);
-				CollectionUtil.n(Channels, String.Concat(index), channel);
+				CollectionUtil.Put(Channels, String.Concat(index), channel);
 				packet = CreatePacket(91);
 				packet.JK(channel.GetRemoteId());
 				packet.JK(channel.GetLocalId());
@@ -2999,7 +2999,7 @@ namespace SshTransport
 			{
 				throw new SshException(1021, "Invalid channel id.");
 			}
-			retVal = (SshSessionChannel) CollectionUtil.i(Channels, channelId);
+			retVal = (SshSessionChannel) CollectionUtil.Get(Channels, channelId);
 			return retVal;
 		}
 
@@ -3025,7 +3025,7 @@ namespace SshTransport
 			}
 			else
 			{
-				channel = (SshSessionChannel) CollectionUtil.i(Channels, channelId);
+				channel = (SshSessionChannel) CollectionUtil.Get(Channels, channelId);
 				if (consumeWindow)
 				{
 					int length = packet.n();
@@ -3225,11 +3225,11 @@ namespace SshTransport
 				throw error;
 			}
 
-			System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
+			System.Collections.IEnumerator keys = CollectionUtil.GetKeys(Channels);
 			SshSessionChannel channel;
 			while (keys.MoveNext())
 			{
-				channel = (SshSessionChannel) CollectionUtil.i(Channels, keys.Current);
+				channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 				if (flag == 1)
 				{
 					channel.SetPendingRequests(channel.GetPendingRequests() & -5);
@@ -3314,7 +3314,7 @@ namespace SshTransport
 					bytesSinceRekey = 0;
 					ProcessChannelFlags(2);
 
-					System.Collections.IEnumerator values = CollectionUtil.T(Channels.Values);
+					System.Collections.IEnumerator values = CollectionUtil.Enumerate(Channels.Values);
 					while (values.MoveNext())
 					{
 						SshSessionChannel openChannel = (SshSessionChannel) values.Current;
@@ -3767,7 +3767,7 @@ namespace SshTransport
 						{
 							pendingPackets.E(packet);
 						}
-						CollectionUtil.j(dnx);
+						CollectionUtil.PulseAll(dnx);
 
 						if (KeyExchangeState == 4)
 						{

@@ -129,16 +129,16 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Hashtable and lock helpers: n puts, i gets, G walks the keys; j wakes the threads waiting on a
-	/// lock the caller holds.
+	/// Hashtable and lock helpers: Put puts, Get gets, GetKeys walks the keys, Enumerate walks a
+	/// collection; PulseAll wakes the threads waiting on a lock the caller holds.
 	/// </summary>
 	internal static class CollectionUtil
 	{
-		public static void n(Hashtable table, object key, object value) { table[key] = value; }
-		public static object i(Hashtable table, object key) { return key == null ? null : table[key]; }
-		public static IEnumerator G(Hashtable table) { return new ArrayList(table.Keys).GetEnumerator(); }
-		public static IEnumerator T(ICollection values) { return new ArrayList(values).GetEnumerator(); }
-		public static void j(object syncRoot) { Monitor.PulseAll(syncRoot); }
+		public static void Put(Hashtable table, object key, object value) { table[key] = value; }
+		public static object Get(Hashtable table, object key) { return key == null ? null : table[key]; }
+		public static IEnumerator GetKeys(Hashtable table) { return new ArrayList(table.Keys).GetEnumerator(); }
+		public static IEnumerator Enumerate(ICollection values) { return new ArrayList(values).GetEnumerator(); }
+		public static void PulseAll(object syncRoot) { Monitor.PulseAll(syncRoot); }
 	}
 
 	/// <summary>Array copy (Copy) and the millisecond clock (UnixTimeMillis).</summary>
