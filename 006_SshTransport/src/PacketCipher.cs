@@ -89,7 +89,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
         BufferCopy.Copy(src, index, transformedData, 0, transformedData.Length);
         TransformPacket(aad, transformedData, dest, destIndex);
       } catch (Exception e) {
-        string msg = "Packet " + (isEncryption ? "encryption" : "decryption") + " failed: " + SshException.j(e);
+        string msg = "Packet " + (isEncryption ? "encryption" : "decryption") + " failed: " + SshException.GetMessage(e);
         throw new SshException(1015, msg);
       }
       int result = transformedData.Length;

@@ -209,8 +209,8 @@ namespace SshTransport {
 				}
 				catch(Exception ex) {
 					if(!to()) {
-						OnErrorMessage(SshException.b(ex),SshException.j(ex));
-						OnReconnectAttempt(SshException.b(ex),SshException.j(ex),
+						OnErrorMessage(SshException.GetCode(ex),SshException.GetMessage(ex));
+						OnReconnectAttempt(SshException.GetCode(ex),SshException.GetMessage(ex),
 							this.retryCount+1,remaining);
 					}
 					throw new SshException(ex);
@@ -264,7 +264,7 @@ namespace SshTransport {
 			}
 			if(!reconnecting&&reconnectEnabled&&this.GetAutoReconnect()>0) {
 				if(error!=(null)) {
-					OnErrorMessage(SshException.b(error),SshException.j(error));
+					OnErrorMessage(SshException.GetCode(error),SshException.GetMessage(error));
 					tm();
 				}
 				lock(dnx) {
@@ -437,7 +437,7 @@ namespace SshTransport {
 						if(ex is SshException) {
 							throw new SshException(ex);
 						}
-						message="SSH connection failed: "+SshException.j(ex);
+						message="SSH connection failed: "+SshException.GetMessage(ex);
 						throw new SshException(ex,1036,message);
 					}
 				}
@@ -568,7 +568,7 @@ namespace SshTransport {
 				SendPacketEx(packet,true);
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
-				throw new SshException(1038,SshException.j(ex));
+				throw new SshException(1038,SshException.GetMessage(ex));
 			}
 		}
 		protected internal void HandleDhGroupReply(SshPacket packet) {
@@ -585,7 +585,7 @@ namespace SshTransport {
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
 				string message="Cannot set diffie-hellman group: "+
-					SshException.j(ex);
+					SshException.GetMessage(ex);
 				throw new SshException(1034,message);
 			}
 			SetDhPrivateKey(new BigNumber(CryptoUtil.ME(primeBits/8)));
@@ -1241,7 +1241,7 @@ namespace SshTransport {
 			catch(Exception ex) {
 				Log(
 					"Failed to parse signed host key: "+
-					SshException.j(ex));
+					SshException.GetMessage(ex));
 				CollectionUtil.Put(result,"Result","False");
 			}
 			return result;

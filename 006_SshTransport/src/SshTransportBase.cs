@@ -650,7 +650,7 @@ namespace SshTransport
 			}
 			catch (Exception error)
 			{
-				Jx(SshException.b(error), SshException.j(error));
+				Jx(SshException.GetCode(error), SshException.GetMessage(error));
 			}
 			finally
 			{
@@ -1123,7 +1123,7 @@ namespace SshTransport
 			catch (Exception encryptError)
 			{
 				error = encryptError;
-				message = "Error encrypting packet: " + SshException.j(error);
+				message = "Error encrypting packet: " + SshException.GetMessage(error);
 				try
 				{
 					base.n(false, false);
@@ -1175,7 +1175,7 @@ namespace SshTransport
 						{
 							sending = false;
 						}
-						message = "Error sending packet: " + SshException.j(error);
+						message = "Error sending packet: " + SshException.GetMessage(error);
 						throw new SshException(error, 1000, message);
 					}
 				}
@@ -1636,7 +1636,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Cannot sign data: " + SshException.j(cryptoError);
+				message = "Cannot sign data: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1013, message);
 			}
 		}
@@ -2087,7 +2087,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				String message = "Cannot generate X: " + SshException.j(cryptoError);
+				String message = "Cannot generate X: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 
@@ -2279,7 +2279,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Failed to generate exchange hash: " + SshException.j(cryptoError);
+				message = "Failed to generate exchange hash: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1011, message);
 			}
 			// only save the H value the first time
@@ -2377,7 +2377,7 @@ namespace SshTransport
 				parts[0] = "Failed to calculate key '";
 				parts[1] = letter;
 				parts[2] = "': ";
-				parts[3] = SshException.j(cryptoError);
+				parts[3] = SshException.GetMessage(cryptoError);
 				message = string.Concat(parts);
 				throw new SshException(1012, message);
 			}
@@ -2470,7 +2470,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Error calculating encryption keyset: " + SshException.j(cryptoError);
+				message = "Error calculating encryption keyset: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 		}
@@ -2680,7 +2680,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Error calculating decryption keyset: " + SshException.j(cryptoError);
+				message = "Error calculating decryption keyset: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 		}
@@ -3548,7 +3548,7 @@ namespace SshTransport
 			catch (Exception copyError)
 			{
 				error = copyError;
-				message = "Packet processing failed: " + SshException.j(error);
+				message = "Packet processing failed: " + SshException.GetMessage(error);
 				throw new SshException(error, 1015, message);
 			}
 			inRead += count;
@@ -3570,7 +3570,7 @@ namespace SshTransport
 					catch (Exception decryptError)
 					{
 						error = decryptError;
-						message = "Packet decryption failed: " + SshException.j(error);
+						message = "Packet decryption failed: " + SshException.GetMessage(error);
 						throw new SshException(1015, message);
 					}
 				}

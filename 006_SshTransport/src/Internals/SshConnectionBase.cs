@@ -199,7 +199,7 @@ namespace SshTransport
 				{
 					if (!to()) return;
 					try { OnIdleTimeout((int)((ByteUtil.G() - idleStart) / 1000)); }
-					catch (Exception error) { OnErrorMessage(SshException.b(error), SshException.j(error)); }
+					catch (Exception error) { OnErrorMessage(SshException.GetCode(error), SshException.GetMessage(error)); }
 				}
 			}, null, 1000, 1000);
 		}

@@ -167,21 +167,21 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Error of the SSH layer with its code (G); b and j give the code and message of any
-	/// exception.
+	/// Error of the SSH layer with its code (G); GetCode and GetMessage give the code and message of
+	/// any exception.
 	/// </summary>
 	internal class SshException : Exception
 	{
 		private readonly int code;
 
 		public SshException(int code, string message) : base(message) { this.code = code; }
-		public SshException(Exception cause) : this(cause, b(cause), j(cause)) { }
+		public SshException(Exception cause) : this(cause, GetCode(cause), GetMessage(cause)) { }
 		public SshException(Exception cause, int code, string message) : base(message, cause) { this.code = code; }
 
 		public int G() { return code; }
 
-		public static int b(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
-		public static string j(Exception error) { return error == null ? "" : error.Message; }
+		public static int GetCode(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
+		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
 	}
 
 	/// <summary>
