@@ -314,7 +314,7 @@ namespace SshTransport
             skip = !(accepted.U() == 0);
             if (!skip)
             {
-                System.String message = "There were no known " + kind + " algorithms in algorithm list \"" + ByteUtil.dd(requested, ",") + "\". Please use one of the following algorithms: \"" + ByteUtil.dd(supported, ",") + "\".";
+                System.String message = "There were no known " + kind + " algorithms in algorithm list \"" + ByteUtil.Join(requested, ",") + "\". Please use one of the following algorithms: \"" + ByteUtil.Join(supported, ",") + "\".";
                 throw new SshException(1005, message);
             }
             System.String[] result = (System.String[])accepted.ToArray(typeof(System.String));

@@ -303,7 +303,7 @@ namespace SshTransport
 				{
 					return ByteUtil.D(GetFirewallData());
 				}
-				SetFirewallData(ByteUtil.KK(config.T()));
+				SetFirewallData(ByteUtil.GetUtf8Bytes(config.T()));
 			}
 			else if (config.O("FirewallListener"))
 			{
@@ -2123,7 +2123,7 @@ namespace SshTransport
 				request = request + "Proxy-Authorization: Basic " + authorization + "\r\n";
 			}
 			request += BuildUserAgentHeader();
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2253,7 +2253,7 @@ namespace SshTransport
 			// Keep-Alive is needed because NTLM authenticates the connection itself, so the
 			// challenge must be answered on the same socket.
 			string request = "CONNECT " + remoteHost + ":" + remotePort + " HTTP/1.0\r\nProxy-Authorization: " + GetProxyAuthScheme() + " " + token + "\r\nProxy-Connection: Keep-Alive\r\n" + BuildUserAgentHeader() + "\r\n";
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2265,7 +2265,7 @@ namespace SshTransport
 		{
 			// The first digest CONNECT carries no credentials. It only draws the 407 challenge.
 			string request = "CONNECT " + remoteHost + ":" + remotePort + " HTTP/1.0\r\nHost: " + remoteHost + ":" + remotePort + "\r\nContent-Length: 0\r\nProxy-Connection: Keep-Alive\r\nPragma: no-cache\r\n" + BuildUserAgentHeader() + "\r\n";
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2430,7 +2430,7 @@ namespace SshTransport
 					digestAuth.SetRequestInfo("CONNECT", firewall.A(), PlatformInfo.byt);
 					string authorization = digestAuth.BuildAuthorizationHeader();
 					string request = "CONNECT " + GetRemoteHost() + ":" + GetRemotePort() + " HTTP/1.0\r\nContent-Length: 0\r\nProxy-Connection: Keep-Alive\r\nPragma: no-cache\r\nProxy-Authorization: " + authorization + "\r\n" + BuildUserAgentHeader() + "\r\n";
-					WriteBytes(ByteUtil.KK(request));
+					WriteBytes(ByteUtil.GetUtf8Bytes(request));
 					proxyState = 5;
 					break;
 				case 5:
@@ -2552,7 +2552,7 @@ namespace SshTransport
 						}
 						string token = GenerateAuthToken(GetProxyAuthScheme(), firewall.X(), firewall.H(), GetRemoteHost(), responseBuffer.S());
 						string request = "CONNECT " + GetRemoteHost() + ":" + GetRemotePort() + " HTTP/1.0\r\nProxy-Authorization: " + GetProxyAuthScheme() + " " + token + "\r\nProxy-Connection: Keep-Alive\r\n" + BuildUserAgentHeader() + "\r\n";
-						WriteBytes(ByteUtil.KK(request));
+						WriteBytes(ByteUtil.GetUtf8Bytes(request));
 						// The body counters are cleared so the final response, read in states 4
 						// and 5, starts from zero.
 						chunked = false;
@@ -2617,7 +2617,7 @@ namespace SshTransport
 					throw new ConnectionException(118, "Firewall error. Only resolved ip addresses are accepted.");
 				}
 			}
-			byte[] user = ByteUtil.KK(firewall.X());
+			byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
 			// Request layout: version 4, command 1 (connect), 2-byte port in big-endian order,
 			// 4-byte IPv4 address, user id, and a terminating zero. For example, user "bob" gives
 			// 3 + 9 = 12 bytes.
@@ -2671,7 +2671,7 @@ namespace SshTransport
 				{
 					throw;
 				}
-				byte[] user = ByteUtil.KK(firewall.X());
+				byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
 				byte[] address = EncodeSocksAddress(remoteHost);
 				int addressLength = address.Length;
 				byte[] request = new byte[8 + user.Length + 1 + (addressLength - 2) + 1];
@@ -2702,8 +2702,8 @@ namespace SshTransport
 
 		private void SendSocks5Credentials()
 		{
-			byte[] user = ByteUtil.KK(firewall.X());
-			byte[] password = ByteUtil.KK(firewall.H());
+			byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
+			byte[] password = ByteUtil.GetUtf8Bytes(firewall.H());
 			// Username/password sub-negotiation: version 1, a one-byte length before each field,
 			// so each field is limited to 255 bytes. Longer values have their length byte
 			// truncated.
@@ -2752,7 +2752,7 @@ namespace SshTransport
 				address = new byte[length + 2];
 				address[0] = 3;
 				address[1] = length;
-				ArrayUtil.Copy(ByteUtil.KK(host), 0, address, 2, length);
+				ArrayUtil.Copy(ByteUtil.GetUtf8Bytes(host), 0, address, 2, length);
 			}
 			return address;
 		}
@@ -3820,7 +3820,7 @@ namespace SshTransport
 			Socks4Errors = errors;
 			// A cached or preferred certificate whose encoding is "*" accepts any server
 			// certificate.
-			AnyCertificateMarker = ByteUtil.KK("*");
+			AnyCertificateMarker = ByteUtil.GetUtf8Bytes("*");
 		}
 	}
 }

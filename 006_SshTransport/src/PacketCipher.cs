@@ -18,8 +18,8 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
       if (useAEAD) {
         cryptoProvider = SymmetricCipher.V(SymmetricCipher.dfe);
         ((ICipherConfig)cryptoProvider).q(true);
-        encryptMacKey = ByteUtil.K(key, 32, 32);
-        key = ByteUtil.K(key, 0, 32);
+        encryptMacKey = ByteUtil.CopyRange(key, 32, 32);
+        key = ByteUtil.CopyRange(key, 0, 32);
         poly1305 = new MessageAuthenticator();
       } else {
         cryptoProvider = SymmetricCipher.K();
@@ -44,7 +44,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
   public int ReadPacketLength(byte[] src, int encryptIndex, byte[] aad, byte[] aadDest, int aadDestIndex) {
     poly1305.j();
     poly1305.E(encryptMacKey, aad, 0L);
-    byte[] packetLengthBytes = ByteUtil.K(src, encryptIndex, 4);
+    byte[] packetLengthBytes = ByteUtil.CopyRange(src, encryptIndex, 4);
     poly1305.b(packetLengthBytes);
     int result = 0;
     if (aadDest != null) {

@@ -363,7 +363,7 @@ namespace SshTransport {
 				allowRejectedSignature=option.P();
 			}
 			else if(option.H("UpdateTerminalSize")&&!option.H()) {
-				string[] parts=ByteUtil.JO(option.K(),",");
+				string[] parts=ByteUtil.SplitList(option.K(),",");
 				if(parts.Length==4) {
 					SendWindowChange(GetChannelById(parts[0]),(int)ByteUtil.z(parts[1]),
 						(int)ByteUtil.z(parts[2]),c(parts[3],"true")==0);
@@ -799,7 +799,7 @@ namespace SshTransport {
 			string message;
 			bool partialSuccess;
 			while(SshTransportBase.GetMessageType(reply)!=52) {
-				methodList=ByteUtil.JO(methods,",");
+				methodList=ByteUtil.SplitList(methods,",");
 				methodName="Anonymous";
 				request=SshTransportBase.CreatePacket(50);
 				request.X(userName,"UTF-8");

@@ -85,7 +85,7 @@ internal sealed class SshSessionChannel : ChannelBase {
     this.remoteWindow = remoteWindowSize;
   }
   public byte[] GetChannelData() { return channelData; }
-  public void SetChannelData(byte[] d, int start, int length) { this.channelData = ByteUtil.K(d, start, length); }
+  public void SetChannelData(byte[] d, int start, int length) { this.channelData = ByteUtil.CopyRange(d, start, length); }
   public string GetChannelType() { return this.channelType; }
   public string GetChannelArgs() { return this.channelArgs; }
   public int GetLocalId() { return this.localId; }

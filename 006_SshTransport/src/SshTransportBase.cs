@@ -1346,7 +1346,7 @@ namespace SshTransport
 				bytes = value.P();
 				if (bytes[0] == 0)
 				{
-					bytes = ByteUtil.K(bytes, 1, bytes.Length - 1);
+					bytes = ByteUtil.CopyRange(bytes, 1, bytes.Length - 1);
 				}
 				result = bytes;
 			}
@@ -1553,8 +1553,8 @@ namespace SshTransport
 						ecWriter = new SshPacket();
 
 						half = signature.Length / 2;
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.K(signature, 0, half)));
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.K(signature, half, half)));
+						ecWriter.YE(CryptoUtil.MK(ByteUtil.CopyRange(signature, 0, half)));
+						ecWriter.YE(CryptoUtil.MK(ByteUtil.CopyRange(signature, half, half)));
 						signature = ecWriter.O();
 					}
 				}
@@ -1983,14 +1983,14 @@ namespace SshTransport
 			Log("Preparing algorithm negotiation.");
 			SshPacket packet = CreatePacket(20);
 			packet.Yf(16);
-			packet.Yn(ByteUtil.dd(kexAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(hostKeyAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(macAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(macAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(compressionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(compressionAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(kexAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(hostKeyAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(macAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(macAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(compressionAlgorithms, ","));
+			packet.Yn(ByteUtil.Join(compressionAlgorithms, ","));
 			// indicate no language support (both directions)
 			packet.Yn("");
 			packet.Yn("");
@@ -2113,13 +2113,13 @@ namespace SshTransport
 			Log("Reading remote enabled algorithm list.");
 			StoreRemoteKexInit(packet.O());
 			packet.Yb(16);
-			String[] remoteKex = ByteUtil.JO(packet.xy(), ",");
-			String[] remoteHostKeys = ByteUtil.JO(packet.xy(), ",");
+			String[] remoteKex = ByteUtil.SplitList(packet.xy(), ",");
+			String[] remoteHostKeys = ByteUtil.SplitList(packet.xy(), ",");
 
 			KeyExchangeAlgorithm = NegotiateOrFail(kexAlgorithms, remoteKex, "key exchange");
 			ServerHostKeyAlgorithm = NegotiateOrFail(hostKeyAlgorithms, remoteHostKeys, "server host key");
-			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.JO(packet.xy(), ","), "client encryption");
-			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.JO(packet.xy(), ","), "server encryption");
+			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client encryption");
+			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server encryption");
 			if (this.IsAeadCipher(ClientEncryption))
 			{
 				packet.xy();
@@ -2127,7 +2127,7 @@ namespace SshTransport
 			}
 			else
 			{
-				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.JO(packet.xy(), ","), "client MAC");
+				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client MAC");
 			}
 			if (this.IsAeadCipher(ServerEncryption))
 			{
@@ -2136,10 +2136,10 @@ namespace SshTransport
 			}
 			else
 			{
-				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.JO(packet.xy(), ","), "server MAC");
+				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server MAC");
 			}
-			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.JO(packet.xy(), ","), "client compression");
-			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.JO(packet.xy(), ","), "server compression");
+			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client compression");
+			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server compression");
 			packet.xy();
 			packet.xy();
 			// a guessed packet follows: the guess is wrong unless both first choices were selected
@@ -2417,7 +2417,7 @@ namespace SshTransport
 				}
 				else
 				{
-					macParts = ByteUtil.JO(macName, "-");
+					macParts = ByteUtil.SplitList(macName, "-");
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
@@ -2625,7 +2625,7 @@ namespace SshTransport
 				}
 				else
 				{
-					macParts = ByteUtil.JO(macName, "-");
+					macParts = ByteUtil.SplitList(macName, "-");
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
@@ -3094,7 +3094,7 @@ namespace SshTransport
 				parts[0] = "Could not negotiate ";
 				parts[1] = kind;
 				parts[2] = " algorithm. Remote host supports the following algorithms: \"";
-				parts[3] = ByteUtil.dd(remote, ",");
+				parts[3] = ByteUtil.Join(remote, ",");
 				parts[4] = "\".";
 				message = String.Concat(parts);
 				throw new SshException(1003, message);
@@ -3711,7 +3711,7 @@ namespace SshTransport
 						inSequence++;
 
 						// split off the payload
-						payload = ByteUtil.K(inBuffer, 5, inPacketLength - 5 - inBuffer[4] - (this.IsIncomingAead() ? 16 : 0));
+						payload = ByteUtil.CopyRange(inBuffer, 5, inPacketLength - 5 - inBuffer[4] - (this.IsIncomingAead() ? 16 : 0));
 						position = 0;
 
 						if (decompressor != null)
@@ -3753,7 +3753,7 @@ namespace SshTransport
 							}
 							while (decompressor.w() > 0);
 
-							payload = ByteUtil.K(decompressBuffer, 0, inflated);
+							payload = ByteUtil.CopyRange(decompressBuffer, 0, inflated);
 						}
 
 						inState = 0;

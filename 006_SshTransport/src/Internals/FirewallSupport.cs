@@ -677,8 +677,8 @@ namespace SshTransport
 		public static string LA(string value, int start) { return value.Substring(start); }
 		public static string BN(byte[] data, int offset, int count) { return Encoding.UTF8.GetString(data, offset, count); }
 		public static string H(string value) { return value ?? ""; }
-		public static byte[] KK(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static byte[] Ki(string text) { return KK(text); }
+		public static byte[] GetUtf8Bytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
+		public static byte[] Ki(string text) { return GetUtf8Bytes(text); }
 		public static bool KP(string text) { return string.IsNullOrEmpty(text); }
 		public static string LD(byte[] data, string encoding) { return Encoding.GetEncoding(encoding).GetString(data); }
 		public static bool LM(byte[] a, byte[] b) { return q(a, b); }

@@ -220,12 +220,12 @@ namespace SshTransport
 		{
 			GcmBlockCipher gcm = new GcmBlockCipher(new AesEngine());
 			gcm.Init(encrypt, new AeadParameters(new KeyParameter(cipher.Key), cipher.TagBits, cipher.Nonce, cipher.Aad));
-			byte[] data = encrypt ? ByteUtil.K(input, offset, count) : Arrays.Concatenate(ByteUtil.K(input, offset, count), cipher.ExpectedTag);
+			byte[] data = encrypt ? ByteUtil.CopyRange(input, offset, count) : Arrays.Concatenate(ByteUtil.CopyRange(input, offset, count), cipher.ExpectedTag);
 			byte[] output = new byte[gcm.GetOutputSize(data.Length)];
 			int length = gcm.ProcessBytes(data, 0, data.Length, output, 0);
 			gcm.DoFinal(output, length);
 			tag = gcm.GetMac();
-			return ByteUtil.K(output, 0, count);
+			return ByteUtil.CopyRange(output, 0, count);
 		}
 
 		public byte[] MB() { return tag; }

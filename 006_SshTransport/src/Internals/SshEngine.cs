@@ -90,7 +90,7 @@ namespace SshTransport
 		}
 
 		public void O(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
-		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.K(data, offset, length)); }
+		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.CopyRange(data, offset, length)); }
 
 		/// <summary>Closes a channel.</summary>
 		public void Mc(string channel)

@@ -247,7 +247,7 @@ namespace SshTransport
 			try { signer.Init(false, Point(key)); }
 			catch (ArgumentException) { return false; }
 			HashAlgorithm hash = key.U == 0 ? (HashAlgorithm)SHA256.Create() : key.U == 1 ? (HashAlgorithm)SHA384.Create() : SHA512.Create();
-			return signer.VerifySignature(hash.ComputeHash(data), new BigInteger(1, ByteUtil.K(signature, 0, size)), new BigInteger(1, ByteUtil.K(signature, size, size)));
+			return signer.VerifySignature(hash.ComputeHash(data), new BigInteger(1, ByteUtil.CopyRange(signature, 0, size)), new BigInteger(1, ByteUtil.CopyRange(signature, size, size)));
 		}
 	}
 

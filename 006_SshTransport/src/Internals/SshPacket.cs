@@ -107,7 +107,7 @@ namespace SshTransport
 		public byte[] Yb(int count)
 		{
 			Need(count);
-			byte[] result = ByteUtil.K(data, position, count);
+			byte[] result = ByteUtil.CopyRange(data, position, count);
 			position += count;
 			return result;
 		}
@@ -121,10 +121,10 @@ namespace SshTransport
 		public int n() { return length; }
 		public void T() { length = 0; position = 0; }
 		public byte[] S() { return data; }
-		public byte[] S(int offset) { return ByteUtil.K(data, offset, length - offset); }
-		public byte[] O() { return ByteUtil.K(data, 0, length); }
+		public byte[] S(int offset) { return ByteUtil.CopyRange(data, offset, length - offset); }
+		public byte[] O() { return ByteUtil.CopyRange(data, 0, length); }
 		public void O(int offset, int count, byte[] target, int targetOffset) { Array.Copy(data, offset, target, targetOffset, count); }
-		public byte[] w(int offset, int count) { return ByteUtil.K(data, offset, count); }
+		public byte[] w(int offset, int count) { return ByteUtil.CopyRange(data, offset, count); }
 	}
 
 	/// <summary>

@@ -6,9 +6,9 @@ using System.Threading;
 namespace SshTransport
 {
 	/// <summary>
-	/// Text, list and byte helpers of the SSH layer: name lists (b, f, JO split; dd, V, r join),
-	/// case-insensitive names (EqualsIgnoreCase), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
-	/// (K), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
+	/// Text, list and byte helpers of the SSH layer: name lists (b, f, SplitList split; Join, V, r
+	/// join), case-insensitive names (EqualsIgnoreCase), big-endian numbers (j, JV read; w, GL, Ge
+	/// write), array ranges (CopyRange), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
 	/// </summary>
 	internal static partial class ByteUtil
 	{
@@ -16,7 +16,7 @@ namespace SshTransport
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 
 		/// <summary>Splits a name list at the separator; an empty text gives no names.</summary>
-		public static string[] JO(string value, string separator)
+		public static string[] SplitList(string value, string separator)
 		{
 			if (string.IsNullOrEmpty(value)) return new string[0];
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
@@ -39,8 +39,8 @@ namespace SshTransport
 			return (string[])result.ToArray(typeof(string));
 		}
 
-		public static string dd(string[] values, string separator) { return values == null ? "" : string.Join(separator, values); }
-		public static string V(string separator, string[] values) { return dd(values, separator); }
+		public static string Join(string[] values, string separator) { return values == null ? "" : string.Join(separator, values); }
+		public static string V(string separator, string[] values) { return Join(values, separator); }
 
 		/// <summary>Joins count parts from start with the separator.</summary>
 		public static string r(string separator, string[] values, int start, int count)
@@ -59,7 +59,7 @@ namespace SshTransport
 		public static string JU(string value, int start) { return value.Substring(start); }
 		public static long z(string value) { return long.Parse(value.Trim()); }
 
-		public static byte[] K(byte[] data, int offset, int count)
+		public static byte[] CopyRange(byte[] data, int offset, int count)
 		{
 			byte[] result = new byte[count];
 			Array.Copy(data, offset, result, 0, count);
