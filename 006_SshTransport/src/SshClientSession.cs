@@ -531,7 +531,7 @@ namespace SshTransport {
 				Log("Sending Diffie-Hellman key exchange initialization "+
 					"request.");
 				packet=SshTransportBase.CreatePacket(30);
-				packet.YE(GetDhE().P());
+				packet.WriteBinaryString(GetDhE().P());
 				SendPacketEx(packet,true);
 			}
 		}
@@ -540,9 +540,9 @@ namespace SshTransport {
 				"Sending Diffie-Hellman Group key exchange "+
 				"initialization request.");
 			SshPacket packet=SshTransportBase.CreatePacket(34);
-			packet.JK(1024);
-			packet.JK(DhPreferredGroupSize);
-			packet.JK(8192);
+			packet.WriteUInt32(1024);
+			packet.WriteUInt32(DhPreferredGroupSize);
+			packet.WriteUInt32(8192);
 			SendPacketEx(packet,true);
 		}
 		protected internal void SendEcdhInit() {
@@ -564,7 +564,7 @@ namespace SshTransport {
 				}
 				base.EcdsaKey=curve.xM(true);
 				DhE=new BigNumber(base.EcdsaKey.K(false));
-				packet.YE(DhE.P());
+				packet.WriteBinaryString(DhE.P());
 				SendPacketEx(packet,true);
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
@@ -572,8 +572,8 @@ namespace SshTransport {
 			}
 		}
 		protected internal void HandleDhGroupReply(SshPacket packet) {
-			DhPrime=new BigNumber(1,packet.xr());
-			DhGenerator=new BigNumber(1,packet.xr());
+			DhPrime=new BigNumber(1,packet.ReadBinaryString());
+			DhGenerator=new BigNumber(1,packet.ReadBinaryString());
 			int primeBits=DhPrime.K();
 			try {
 				if(KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroupExchangeSha256)) {
@@ -593,12 +593,12 @@ namespace SshTransport {
 				"Server selected safe prime with order of "+
 				primeBits+" bits.");
 			packet=SshTransportBase.CreatePacket(32);
-			packet.YE(DhE.P());
+			packet.WriteBinaryString(DhE.P());
 			SendPacketEx(packet,true);
 		}
 		protected internal void VerifyDhReply(SshPacket packet) {
 			Log("Verifying server's Diffie-Hellman key exchange response.");
-			byte[] hostKeyBlob=packet.xr();
+			byte[] hostKeyBlob=packet.ReadBinaryString();
 			SetServerHostKeyBlob(hostKeyBlob);
 			byte[] caKeyBlob=SshConstants.k;
 			bool certValid=false;
@@ -668,8 +668,8 @@ namespace SshTransport {
 				}
 				Log("Verified server's host key matched original.");
 			}
-			ProcessDhReply(new BigNumber(1,packet.xr()));
-			byte[] signature=packet.xr();
+			ProcessDhReply(new BigNumber(1,packet.ReadBinaryString()));
+			byte[] signature=packet.ReadBinaryString();
 			ComputeExchangeHash();
 			string signatureAlgorithm=
 				ServerHostKeyAlgorithm.Equals("ssh-rsa-cert-v01@openssh.com")?
@@ -718,7 +718,7 @@ namespace SshTransport {
 						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
 					byte[] keyBlob=GetHostKeyBlob();
 					SshPacket keyPacket=new SshPacket(keyBlob);
-					return keyPacket.xy();
+					return keyPacket.ReadString();
 				}
 				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
 						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
@@ -759,15 +759,15 @@ namespace SshTransport {
 				request.X("none","US-ASCII");
 			}
 			else {
-				request.Yn("");
-				request.Jn(false);
+				request.WriteString("");
+				request.WriteBoolean(false);
 			}
 			Log("Requesting user's authentication mechanism list from "+
 				"SSH host.");
 			SshPacket reply=this.SendAndAwaitReply(request,new byte[]{52,51});
 			string methods="";
 			if(SshTransportBase.GetMessageType(reply)!=52) {
-				methods=reply.xy();
+				methods=reply.ReadString();
 			}
 			bool[] attempted=new bool[7];
 			attempted[0]=true;
@@ -813,7 +813,7 @@ namespace SshTransport {
 							this.BytesToString(reply.O());
 						NotifyAuthMethods(prompt);
 						request=new SshPacket();
-						request.JK(0);
+						request.WriteUInt32(0);
 						request.JE(0);
 						request.r(this.StringToBytes(prompt[0]));
 						reply=this.SendAndAwaitReply(request,SshConstants.k);
@@ -841,20 +841,20 @@ namespace SshTransport {
 						publicKey=base.GetHostKeyForAlgorithm(keyAlgorithm);
 					}
 					request.X("publickey","US-ASCII");
-					request.Jn(false);
-					request.Yn(keyAlgorithm);
-					request.YE(publicKey);
+					request.WriteBoolean(false);
+					request.WriteString(keyAlgorithm);
+					request.WriteBinaryString(publicKey);
 					reply=this.SendAndAwaitReply(request,new byte[]{60,51,52});
 					if(SshTransportBase.GetMessageType(reply)==60) {
 						request=SshTransportBase.CreatePacket(50);
 						request.X(userName,"UTF-8");
 						request.X(serviceName,"US-ASCII");
 						request.X("publickey","US-ASCII");
-						request.Jn(true);
-						request.Yn(keyAlgorithm);
-						request.YE(publicKey);
+						request.WriteBoolean(true);
+						request.WriteString(keyAlgorithm);
+						request.WriteBinaryString(publicKey);
 						signedData=new SshPacket();
-						signedData.YE(GetSessionId());
+						signedData.WriteBinaryString(GetSessionId());
 						signedData.r(request.S(5));
 						SignData(request,signedData.O(),
 							keyAlgorithm);
@@ -876,18 +876,18 @@ namespace SshTransport {
 					kerberos=new KerberosAuthenticator();
 					try {
 						mechanisms=AlgorithmNames.GetGssMechanisms(GetGssapiMechanism());
-						request.JK(mechanisms.Length);
+						request.WriteUInt32(mechanisms.Length);
 						for(i=0;i<mechanisms.Length;i++) {
 							oidBuffer=new SshDataBuffer();
 							oidBuffer.qM(mechanisms[i]);
-							request.YE(oidBuffer.pA());
+							request.WriteBinaryString(oidBuffer.pA());
 						}
 						reply=this.SendAndAwaitReply(request,new byte[]{60,51});
 						if(SshTransportBase.GetMessageType(reply)==60) {
 							isKerberos=true;
 							realm=kerberosRealm;
 							kerberos.SetProtocol(
-								AlgorithmNames.GetGssMechanismFromOid(reply.xr()));
+								AlgorithmNames.GetGssMechanismFromOid(reply.ReadBinaryString()));
 							isKerberos=kerberos.IsKerberos();
 							hasPassword=GetHostKeyAlgorithms()!=(null)&&GetHostKeyAlgorithms().Length>0;
 							if(isKerberos&&(realm==null||
@@ -923,11 +923,11 @@ namespace SshTransport {
 									"'"+servicePrincipal+"'.");
 							}
 							micData=new SshPacket();
-							micData.YE(GetSessionId());
+							micData.WriteBinaryString(GetSessionId());
 							micData.Jf(50);
 							micData.X(userName,"UTF-8");
 							micData.X(serviceName,"US-ASCII");
-							micData.Yn("gssapi-with-mic");
+							micData.WriteString("gssapi-with-mic");
 							kerberos.AcquireCredentials(servicePrincipal,false);
 							serverToken=(null);
 							clientToken=(null);
@@ -941,7 +941,7 @@ namespace SshTransport {
 									servicePrincipal,kerberosDelegation,false,serverToken,out clientToken);
 								if(continueNeeded) {
 									request=SshTransportBase.CreatePacket(61);
-									request.YE(clientToken);
+									request.WriteBinaryString(clientToken);
 									reply=this.SendAndAwaitReply(request,new byte[]{61,51});
 									if(SshTransportBase.GetMessageType(reply)!=61) {
 										Log(
@@ -950,12 +950,12 @@ namespace SshTransport {
 											"response");
 										break;
 									}
-									serverToken=reply.xr();
+									serverToken=reply.ReadBinaryString();
 								}
 							}
 							if(clientToken!=(null)&&clientToken.Length>0) {
 								request=SshTransportBase.CreatePacket(61);
-								request.YE(clientToken);
+								request.WriteBinaryString(clientToken);
 								SendPacket(request);
 							}
 							Log(
@@ -964,7 +964,7 @@ namespace SshTransport {
 							Log("Signing GSSAPI MIC packet.");
 							mic=kerberos.SignData(micData.O());
 							request=SshTransportBase.CreatePacket(66);
-							request.YE(mic);
+							request.WriteBinaryString(mic);
 							reply=this.SendAndAwaitReply(request,new byte[]{52,51,64});
 						}
 					}
@@ -981,7 +981,7 @@ namespace SshTransport {
 					Log(
 						"Attempting password authentication.");
 					request.X("password","US-ASCII");
-					request.Jn(false);
+					request.WriteBoolean(false);
 					request.X(password,"UTF-8");
 					reply=this.SendAndAwaitReply(request,new byte[]{52,51,60});
 					if(SshTransportBase.GetMessageType(reply)==60) {
@@ -1000,7 +1000,7 @@ namespace SshTransport {
 						request.X(userName,"UTF-8");
 						request.X(serviceName,"US-ASCII");
 						request.X("password","US-ASCII");
-						request.Jn(true);
+						request.WriteBoolean(true);
 						request.X(password,"UTF-8");
 						request.X(newPassword[0],"UTF-8");
 						reply=this.SendAndAwaitReply(
@@ -1020,26 +1020,26 @@ namespace SshTransport {
 						"Attempting keyboard-interactive "+
 						"authentication.");
 					request.X("keyboard-interactive","US-ASCII");
-					request.Yn("");
-					request.Yn("");
+					request.WriteString("");
+					request.WriteString("");
 					reply=this.SendAndAwaitReply(request,
 						new byte[]{52,60,51});
 					while(SshTransportBase.GetMessageType(reply)==60) {
-						name=reply.xy();
-						instruction=reply.xy();
-						reply.xy();
-						promptCount=reply.xi();
+						name=reply.ReadString();
+						instruction=reply.ReadString();
+						reply.ReadString();
+						promptCount=reply.ReadUInt32();
 						response=new string[1];
 						response[0]="";
 						request=SshTransportBase.CreatePacket(61);
-						request.JK(promptCount);
+						request.WriteUInt32(promptCount);
 						if(promptCount==0) {
 							PromptUser(name,instruction,
 								"",response,false);
 						}
 						else {
 							for(i=0;i<promptCount;i++) {
-								promptText=reply.xy();
+								promptText=reply.ReadString();
 								echo=
 									reply.E();
 								if(WildcardMatcher.Matches(
@@ -1052,7 +1052,7 @@ namespace SshTransport {
 								if(response[0]==(null)) {
 									response[0]="";
 								}
-								request.Yn(response[0]);
+								request.WriteString(response[0]);
 								response[0]="";
 							}
 						}
@@ -1071,7 +1071,7 @@ namespace SshTransport {
 					throw new SshException(1032,message);
 				}
 				if(SshTransportBase.GetMessageType(reply)==51) {
-					methods=reply.xy();
+					methods=reply.ReadString();
 					partialSuccess=reply.E();
 					if(!partialSuccess) {
 						message=
@@ -1099,13 +1099,13 @@ namespace SshTransport {
 				"Attempting to update terminal size "+
 				"for channel ["+channelId+"].");
 			SshPacket packet=SshTransportBase.CreatePacket(98);
-			packet.JK(channel.GetRemoteId());
-			packet.Yn("window-change");
-			packet.Jn(false);
-			packet.JK(inPixels?0:width);
-			packet.JK(inPixels?0:height);
-			packet.JK(inPixels?width:0);
-			packet.JK(inPixels?height:0);
+			packet.WriteUInt32(channel.GetRemoteId());
+			packet.WriteString("window-change");
+			packet.WriteBoolean(false);
+			packet.WriteUInt32(inPixels?0:width);
+			packet.WriteUInt32(inPixels?0:height);
+			packet.WriteUInt32(inPixels?width:0);
+			packet.WriteUInt32(inPixels?height:0);
 			SendPacket(packet);
 			Log(
 				"Successfully update terminal size for "+
@@ -1120,14 +1120,14 @@ namespace SshTransport {
 				case 53:
 					Log(
 						"Userauth banner: "+
-						packet.YK("UTF-8"));
+						packet.ReadString("UTF-8"));
 					break;
 				case 64:
 					message="("+
-						packet.xi()+
+						packet.ReadUInt32()+
 						"."+
-						packet.xi()+") "+
-						packet.YK("UTF-8");
+						packet.ReadUInt32()+") "+
+						packet.ReadString("UTF-8");
 					OnErrorMessage(1032,message);
 					break;
 				default:
@@ -1161,7 +1161,7 @@ namespace SshTransport {
 		private bool PrincipalsContain(byte[] principals,string host) {
 			SshPacket names=new SshPacket(principals);
 			while(host!=null&&names.r()>0) {
-				if(string.Equals(names.xy(),host,StringComparison.OrdinalIgnoreCase)) {
+				if(string.Equals(names.ReadString(),host,StringComparison.OrdinalIgnoreCase)) {
 					return true;
 				}
 			}
@@ -1175,24 +1175,24 @@ namespace SshTransport {
 			CollectionUtil.Put(result,"Result","True");
 			try {
 				SshPacket reader=new SshPacket(certBlob);
-				string certType=reader.xy();
-				byte[] nonce=reader.xr();
-				byte[] exponent=reader.xr();
-				byte[] modulus=reader.xr();
-				byte[] serial=reader.Yb(8);
-				int certKind=reader.xi();
-				string keyId=reader.xy();
-				byte[] principals=reader.xr();
-				long validAfter=reader.xT();
-				long validBefore=reader.xT();
-				byte[] criticalOptions=reader.xr();
-				byte[] extensions=reader.xr();
-				byte[] reserved=reader.xr();
-				byte[] signatureKey=reader.xr();
+				string certType=reader.ReadString();
+				byte[] nonce=reader.ReadBinaryString();
+				byte[] exponent=reader.ReadBinaryString();
+				byte[] modulus=reader.ReadBinaryString();
+				byte[] serial=reader.ReadBytes(8);
+				int certKind=reader.ReadUInt32();
+				string keyId=reader.ReadString();
+				byte[] principals=reader.ReadBinaryString();
+				long validAfter=reader.ReadUInt64();
+				long validBefore=reader.ReadUInt64();
+				byte[] criticalOptions=reader.ReadBinaryString();
+				byte[] extensions=reader.ReadBinaryString();
+				byte[] reserved=reader.ReadBinaryString();
+				byte[] signatureKey=reader.ReadBinaryString();
 				SshPacket keyReader=new SshPacket(signatureKey);
-				string caKeyType=keyReader.xy();
-				byte[] caExponent=keyReader.xr();
-				byte[] caModulus=keyReader.xr();
+				string caKeyType=keyReader.ReadString();
+				byte[] caExponent=keyReader.ReadBinaryString();
+				byte[] caModulus=keyReader.ReadBinaryString();
 				long now=ByteUtil.G();
 				if(now<validAfter||now>validBefore) {
 					object[] parts=new object[5];
@@ -1215,11 +1215,11 @@ namespace SshTransport {
 				else {
 					int signedLength=reader.i();
 					reader.y();
-					byte[] signedBytes=reader.Yb(signedLength);
-					byte[] signatureBlob=reader.xr();
+					byte[] signedBytes=reader.ReadBytes(signedLength);
+					byte[] signatureBlob=reader.ReadBinaryString();
 					keyReader=new SshPacket(signatureBlob);
-					string signatureType=keyReader.xy();
-					byte[] signature=keyReader.xr();
+					string signatureType=keyReader.ReadString();
+					byte[] signature=keyReader.ReadBinaryString();
 					string hashName=ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-512")?"SHA512":
 						ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
 					if(!CryptoUtil.S(
@@ -1232,9 +1232,9 @@ namespace SshTransport {
 					}
 				}
 				SshPacket hostKeyPacket=new SshPacket();
-				hostKeyPacket.Yn("ssh-rsa");
-				hostKeyPacket.YE(exponent);
-				hostKeyPacket.YE(modulus);
+				hostKeyPacket.WriteString("ssh-rsa");
+				hostKeyPacket.WriteBinaryString(exponent);
+				hostKeyPacket.WriteBinaryString(modulus);
 				CollectionUtil.Put(result,"HostKey",hostKeyPacket.O());
 				CollectionUtil.Put(result,"CAKey",signatureKey);
 			}
@@ -1341,7 +1341,7 @@ namespace SshTransport {
 		}
 		protected internal override void OnChannelData(SshSessionChannel channel,SshPacket packet) {
 			if(eventSink!=(null)) {
-				eventSink.ua(channel.GetChannelArgs(),packet.xr());
+				eventSink.ua(channel.GetChannelArgs(),packet.ReadBinaryString());
 			}
 		}
 		protected internal override void HandleChannelRequest(

@@ -35,7 +35,7 @@ internal sealed class SshSessionChannel : ChannelBase {
           pendingBuffer.G();
         }
         buffer.T();
-        buffer.YE(data);
+        buffer.WriteBinaryString(data);
         buffer.y();
         if (this.transport != null) {
           this.transport.OnChannelData(this, buffer);
@@ -154,7 +154,7 @@ internal sealed class SshSessionChannel : ChannelBase {
       this.transport = null;
       this.closeSent = true;
       SshPacket buffer = SshTransportBase.CreatePacket(97);
-      buffer.JK(this.remoteId);
+      buffer.WriteUInt32(this.remoteId);
       if (c.to())
         c.SendPacket(buffer);
     }
@@ -165,7 +165,7 @@ internal sealed class SshSessionChannel : ChannelBase {
   public void SendEof() {
     if (!this.eofSent && this.transport != null) {
       SshPacket buffer = SshTransportBase.CreatePacket(96);
-      buffer.JK(this.remoteId);
+      buffer.WriteUInt32(this.remoteId);
       if (this.transport.to()) {
         this.transport.SendPacket(buffer);
       }

@@ -643,8 +643,8 @@ namespace SshTransport
 				{
 					// send the keep-alive request
 					SshPacket packet = CreatePacket(80);
-					packet.Yn("keepalive@openssh.com");
-					packet.Jn(true);
+					packet.WriteString("keepalive@openssh.com");
+					packet.WriteBoolean(true);
 					SendPacket(packet);
 				}
 			}
@@ -961,7 +961,7 @@ namespace SshTransport
 		public static SshPacket CreatePacket(byte messageType)
 		{
 			SshPacket packet = new SshPacket();
-			packet.JK(0);
+			packet.WriteUInt32(0);
 			packet.JE(0);
 			packet.Jf(messageType);
 			SshPacket retVal = packet;
@@ -1284,7 +1284,7 @@ namespace SshTransport
 			}
 			else
 			{
-				foundAlgorithm = reader.xy();
+				foundAlgorithm = reader.ReadString();
 				if (algorithm.Length > 0 && !algorithm.Equals(foundAlgorithm))
 				{
 					String[] parts = new String[5];
@@ -1296,7 +1296,7 @@ namespace SshTransport
 					message = String.Concat(parts);
 					throw new SshException(1010, message);
 				}
-				signature = reader.xr();
+				signature = reader.ReadBinaryString();
 			}
 			keyParameters = ToKeyParameters(key, true);
 			hashName = "SHA1";
@@ -1323,8 +1323,8 @@ namespace SshTransport
 				{
 					ecReader = new SshPacket(signature);
 					ecSignature = new ByteBuffer2();
-					ecSignature.j(EcdsaKey.K(ecReader.xr(), CurveHelper.G(ecKey.U)));
-					ecSignature.j(EcdsaKey.K(ecReader.xr(), CurveHelper.G(ecKey.U)));
+					ecSignature.j(EcdsaKey.K(ecReader.ReadBinaryString(), CurveHelper.G(ecKey.U)));
+					ecSignature.j(EcdsaKey.K(ecReader.ReadBinaryString(), CurveHelper.G(ecKey.U)));
 					signature = ecSignature.j();
 				}
 			}
@@ -1553,8 +1553,8 @@ namespace SshTransport
 						ecWriter = new SshPacket();
 
 						half = signature.Length / 2;
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.CopyRange(signature, 0, half)));
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.CopyRange(signature, half, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, 0, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, half, half)));
 						signature = ecWriter.O();
 					}
 				}
@@ -1630,9 +1630,9 @@ namespace SshTransport
 						keyType = "ssh-dss";
 					}
 				}
-				packet.JK(keyType.Length + signature.Length + 8);
-				packet.Yn(keyType);
-				packet.YE(signature);
+				packet.WriteUInt32(keyType.Length + signature.Length + 8);
+				packet.WriteString(keyType);
+				packet.WriteBinaryString(signature);
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
@@ -1647,7 +1647,7 @@ namespace SshTransport
 		protected internal virtual void SendChannelPacket(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			SshPacket packet = CreatePacket(94);
-			packet.JK(channel.GetRemoteId());
+			packet.WriteUInt32(channel.GetRemoteId());
 			packet.j(data, offset, count);
 			SendPacket(packet);
 			channel.ConsumeRemoteWindow(count);
@@ -1733,7 +1733,7 @@ namespace SshTransport
 				}
 				chunk = channel.ComputeSendSize(count - channel.GetExitStatus(), maxPacketSize);
 				packet = CreatePacket(94);
-				packet.JK(channel.GetRemoteId());
+				packet.WriteUInt32(channel.GetRemoteId());
 				packet.j(data, offset + channel.GetExitStatus(), chunk);
 				try
 				{
@@ -1982,20 +1982,20 @@ namespace SshTransport
 		{
 			Log("Preparing algorithm negotiation.");
 			SshPacket packet = CreatePacket(20);
-			packet.Yf(16);
-			packet.Yn(ByteUtil.Join(kexAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(hostKeyAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(macAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(macAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(compressionAlgorithms, ","));
-			packet.Yn(ByteUtil.Join(compressionAlgorithms, ","));
+			packet.WriteRandomBytes(16);
+			packet.WriteString(ByteUtil.Join(kexAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(hostKeyAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(macAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(macAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(compressionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(compressionAlgorithms, ","));
 			// indicate no language support (both directions)
-			packet.Yn("");
-			packet.Yn("");
-			packet.Jn(false);
-			packet.YE(SshConstants.k);
+			packet.WriteString("");
+			packet.WriteString("");
+			packet.WriteBoolean(false);
+			packet.WriteBinaryString(SshConstants.k);
 			// Save value for future exchange computations
 			SendRaw(packet.S(5));
 			KeyExchangeState = 0;
@@ -2112,36 +2112,36 @@ namespace SshTransport
 		{
 			Log("Reading remote enabled algorithm list.");
 			StoreRemoteKexInit(packet.O());
-			packet.Yb(16);
-			String[] remoteKex = ByteUtil.SplitList(packet.xy(), ",");
-			String[] remoteHostKeys = ByteUtil.SplitList(packet.xy(), ",");
+			packet.ReadBytes(16);
+			String[] remoteKex = ByteUtil.SplitList(packet.ReadString(), ",");
+			String[] remoteHostKeys = ByteUtil.SplitList(packet.ReadString(), ",");
 
 			KeyExchangeAlgorithm = NegotiateOrFail(kexAlgorithms, remoteKex, "key exchange");
 			ServerHostKeyAlgorithm = NegotiateOrFail(hostKeyAlgorithms, remoteHostKeys, "server host key");
-			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client encryption");
-			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server encryption");
+			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client encryption");
+			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server encryption");
 			if (this.IsAeadCipher(ClientEncryption))
 			{
-				packet.xy();
+				packet.ReadString();
 				ClientMac = "none";
 			}
 			else
 			{
-				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client MAC");
+				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client MAC");
 			}
 			if (this.IsAeadCipher(ServerEncryption))
 			{
-				packet.xy();
+				packet.ReadString();
 				ServerMac = "none";
 			}
 			else
 			{
-				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server MAC");
+				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server MAC");
 			}
-			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "client compression");
-			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.xy(), ","), "server compression");
-			packet.xy();
-			packet.xy();
+			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client compression");
+			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server compression");
+			packet.ReadString();
+			packet.ReadString();
 			// a guessed packet follows: the guess is wrong unless both first choices were selected
 			KexGuessWrong = false;
 			bool guessFollows = packet.E();
@@ -2244,34 +2244,34 @@ namespace SshTransport
 		{
 			PrepareKeyExchange();
 			SshPacket data = new SshPacket();
-			data.Yn(this.StripVersionPrefix(LocalIdentification));
-			data.Yn(this.StripVersionPrefix(RemoteIdentification));
-			data.YE(ClientKexInit);
-			data.YE(ServerKexInit);
-			data.YE(ServerHostKeyBlob);
+			data.WriteString(this.StripVersionPrefix(LocalIdentification));
+			data.WriteString(this.StripVersionPrefix(RemoteIdentification));
+			data.WriteBinaryString(ClientKexInit);
+			data.WriteBinaryString(ServerKexInit);
+			data.WriteBinaryString(ServerHostKeyBlob);
 			String message;
 			if (AlgorithmNames.IsGroupExchangeName(KeyExchangeAlgorithm))
 			{
 				if (!this.UseFixedDhGroup)
 				{
-					data.JK(DhMinGroupSize);
+					data.WriteUInt32(DhMinGroupSize);
 				}
-				data.JK(DhPreferredGroupSize);
+				data.WriteUInt32(DhPreferredGroupSize);
 				if (!this.UseFixedDhGroup)
 				{
-					data.JK(DhMaxGroupSize);
+					data.WriteUInt32(DhMaxGroupSize);
 				}
-				data.YE(DhPrime.P());
-				data.YE(DhGenerator.P());
-				data.YE(DhE.P());
-				data.YE(DhF.P());
-				data.YE(DhSharedSecret.P());
+				data.WriteBinaryString(DhPrime.P());
+				data.WriteBinaryString(DhGenerator.P());
+				data.WriteBinaryString(DhE.P());
+				data.WriteBinaryString(DhF.P());
+				data.WriteBinaryString(DhSharedSecret.P());
 			}
 			else
 			{
-				data.YE(DhE.P());
-				data.YE(DhF.P());
-				data.YE(DhSharedSecret.P());
+				data.WriteBinaryString(DhE.P());
+				data.WriteBinaryString(DhF.P());
+				data.WriteBinaryString(DhSharedSecret.P());
 			}
 			try
 			{
@@ -2351,7 +2351,7 @@ namespace SshTransport
 
 				// HASH(K || H || letter || session_id)
 				data = new SshPacket();
-				data.YE(secret);
+				data.WriteBinaryString(secret);
 				data.r(hash);
 				data.Jf((byte) letter);
 				data.r(SessionId);
@@ -2361,7 +2361,7 @@ namespace SshTransport
 				while (filled < key.Length)
 				{
 					data = new SshPacket();
-					data.YE(secret);
+					data.WriteBinaryString(secret);
 					data.r(hash);
 					data.X(key, 0, filled);
 					digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
@@ -2768,9 +2768,9 @@ namespace SshTransport
 			if (keyParameters is System.Security.Cryptography.RSAParameters)
 			{
 				rsaParameters = (System.Security.Cryptography.RSAParameters) keyParameters;
-				blob.Yn("ssh-rsa");
-				blob.YE(new BigNumber(1, rsaParameters.Exponent).P());
-				blob.YE(new BigNumber(1, rsaParameters.Modulus).P());
+				blob.WriteString("ssh-rsa");
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Exponent).P());
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Modulus).P());
 			}
 			else if (keyParameters is EcdsaKey)
 			{
@@ -2786,11 +2786,11 @@ namespace SshTransport
 			else
 			{
 				dsaParameters = (System.Security.Cryptography.DSAParameters) keyParameters;
-				blob.Yn("ssh-dss");
-				blob.YE(new BigNumber(1, dsaParameters.P).P());
-				blob.YE(new BigNumber(1, dsaParameters.Q).P());
-				blob.YE(new BigNumber(1, dsaParameters.G).P());
-				blob.YE(new BigNumber(1, dsaParameters.Y).P());
+				blob.WriteString("ssh-dss");
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.P).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Q).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.G).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Y).P());
 			}
 			result = blob.O();
 			return result;
@@ -2857,16 +2857,16 @@ namespace SshTransport
 			}
 			channelType = channel.GetChannelType();
 			request = CreatePacket(90);
-			request.Yn(channelType);
-			request.JK(channel.GetLocalId());
-			request.JK(channel.GetLocalWindow());
-			request.JK(channel.GetLocalMaxPacket());
+			request.WriteString(channelType);
+			request.WriteUInt32(channel.GetLocalId());
+			request.WriteUInt32(channel.GetLocalWindow());
+			request.WriteUInt32(channel.GetLocalMaxPacket());
 			if (ByteUtil.EqualsIgnoreCase(channelType, "direct-tcpip") || ByteUtil.EqualsIgnoreCase(channelType, "forwarded-tcpip"))
 			{
-				request.Yn((String) extra[0]);
-				request.JK((int) extra[1]);
-				request.Yn((String) extra[2]);
-				request.JK((int) extra[3]);
+				request.WriteString((String) extra[0]);
+				request.WriteUInt32((int) extra[1]);
+				request.WriteString((String) extra[2]);
+				request.WriteUInt32((int) extra[3]);
 			}
 			byte[] replyTypes = new byte[2] {91, 92};
 			reply = this.SendAndAwaitReply(request, replyTypes);
@@ -2881,7 +2881,7 @@ namespace SshTransport
 					{
 						break;
 					}
-					channel.SetRemote(reply.xi(), reply.YS(4), reply.xi());
+					channel.SetRemote(reply.ReadUInt32(), reply.ReadUnsigned(4), reply.ReadUInt32());
 					Log("Successfully opened \"" + channel.GetChannelType() + "\" channel [" + channel.GetChannelArgs() + "].");
 					OnChannelOpened(channel);
 					OnChannelWritable(channel);
@@ -2949,20 +2949,20 @@ namespace SshTransport
 			}
 
 			CurrentChannelIndex = index;
-			string channelType = packet.xy();
-			int remoteId = packet.xi();
-			long remoteWindow = packet.xi();
-			int remoteMaxPacket = packet.xi();
+			string channelType = packet.ReadString();
+			int remoteId = packet.ReadUInt32();
+			long remoteWindow = packet.ReadUInt32();
+			int remoteMaxPacket = packet.ReadUInt32();
 			byte[] data = packet.w(packet.i(), packet.n() - packet.i());
 			bool[] accept = new bool[1];
 			AllowChannelOpen(String.Concat(index), channelType, data, accept);
 			if (!accept[0])
 			{
 				packet = CreatePacket(92);
-				packet.JK(remoteId);
-				packet.JK(2);
-				packet.Yn("Connection denied by software.");
-				packet.Yn("");
+				packet.WriteUInt32(remoteId);
+				packet.WriteUInt32(2);
+				packet.WriteString("Connection denied by software.");
+				packet.WriteString("");
 			}
 			else
 			{
@@ -2971,10 +2971,10 @@ namespace SshTransport
 				channel.SetRemote(remoteId, remoteWindow, remoteMaxPacket);
 				CollectionUtil.Put(Channels, String.Concat(index), channel);
 				packet = CreatePacket(91);
-				packet.JK(channel.GetRemoteId());
-				packet.JK(channel.GetLocalId());
-				packet.JK(channel.GetLocalWindow());
-				packet.JK(channel.GetLocalMaxPacket());
+				packet.WriteUInt32(channel.GetRemoteId());
+				packet.WriteUInt32(channel.GetLocalId());
+				packet.WriteUInt32(channel.GetLocalWindow());
+				packet.WriteUInt32(channel.GetLocalMaxPacket());
 				OnChannelOpened(channel);
 			}
 			SendPacket(packet);
@@ -3008,7 +3008,7 @@ namespace SshTransport
 		/// </summary>
 		protected internal SshSessionChannel GetChannelFromPacket(SshPacket packet, bool consumeWindow)
 		{
-			string channelId = string.Concat(packet.xi());
+			string channelId = string.Concat(packet.ReadUInt32());
 			SshSessionChannel channel;
 			SshSessionChannel result;
 			if (!Channels.ContainsKey(channelId))
@@ -3052,8 +3052,8 @@ namespace SshTransport
 
 			SshPacket packet = CreatePacket(93);
 
-			packet.JK(channel.GetRemoteId());
-			packet.JK(increment);
+			packet.WriteUInt32(channel.GetRemoteId());
+			packet.WriteUInt32(increment);
 			SendPacket(packet);
 
 			channel.ReplenishLocalWindow(increment);
@@ -3078,7 +3078,7 @@ namespace SshTransport
 		{
 			Log("Requesting service: \"" + service + "\".");
 			SshPacket packet = CreatePacket(5);
-			packet.Yn(service);
+			packet.WriteString(service);
 			SendAndReceiveByte(packet, 6);
 			Log("Service request \"" + service + "\" accepted.");
 		}
@@ -3269,9 +3269,9 @@ namespace SshTransport
 				case 1:
 				{
 					// SSH_MSG_DISCONNECT
-					int reason = packet.xi();
-					String description = packet.xy();
-					packet.xy();
+					int reason = packet.ReadUInt32();
+					String description = packet.ReadString();
+					packet.ReadString();
 					Log("Disconnected: [" + reason + "] " + description);
 					base.n(false, false);
 					break;
@@ -3331,7 +3331,7 @@ namespace SshTransport
 				{
 					// SSH_MSG_GLOBAL_REQUEST
 					int position = packet.i();
-					String requestName = packet.xy();
+					String requestName = packet.ReadString();
 					bool wantReply = packet.E();
 					if (ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com"))
 					{
@@ -3378,7 +3378,7 @@ namespace SshTransport
 					channel = GetChannelFromPacket(packet, false);
 					if (channel != null)
 					{
-						this.ProcessChannelWindow(channel, packet.xi());
+						this.ProcessChannelWindow(channel, packet.ReadUInt32());
 					}
 					break;
 				}
@@ -3398,7 +3398,7 @@ namespace SshTransport
 						}
 						if (channel.GetPendingLength() > 0)
 						{
-							channel.FlushBuffer(packet.xr());
+							channel.FlushBuffer(packet.ReadBinaryString());
 						}
 						else
 						{
@@ -3451,7 +3451,7 @@ namespace SshTransport
 					{
 						break;
 					}
-					String requestName = packet.xy();
+					String requestName = packet.ReadString();
 					bool wantReply = packet.E();
 					bool[] success = new bool[1];
 					bool isKeepAlive = ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com");
@@ -3470,7 +3470,7 @@ namespace SshTransport
 					if (wantReply)
 					{
 						SshPacket reply = success[0] ? CreatePacket(99) : CreatePacket(100);
-						reply.JK(channel.GetRemoteId());
+						reply.WriteUInt32(channel.GetRemoteId());
 						channel.ForwardMessage(reply);
 					}
 					if (success[0] && !isKeepAlive)
@@ -3829,16 +3829,16 @@ namespace SshTransport
 			BufferCopy.Copy(data, 0, copy, 0, copy.Length);
 
 			SshPacket reader = new SshPacket(copy);
-			reader.Yb(start);
+			reader.ReadBytes(start);
 			reader.b();
-			reader.xy();
-			reader.xy();
+			reader.ReadString();
+			reader.ReadString();
 			String method;
 			int length;
 			byte[] result;
 			if (reader.r() != 0)
 			{
-				method = reader.xy();
+				method = reader.ReadString();
 				if (!method.Equals("password"))
 				{
 					result = data;
@@ -3846,7 +3846,7 @@ namespace SshTransport
 				else
 				{
 					reader.E();
-					length = reader.xi();
+					length = reader.ReadUInt32();
 					for (int index = 0; index < length; index++)
 					{
 						copy[reader.i() + index] = (byte) 42;

@@ -277,8 +277,8 @@ namespace SshTransport
 	{
 		public static void T(EcdsaKey key, SshPacket blob)
 		{
-			blob.Yn("ssh-ed25519");
-			blob.YE(key.B);
+			blob.WriteString("ssh-ed25519");
+			blob.WriteBinaryString(key.B);
 		}
 	}
 
@@ -288,9 +288,9 @@ namespace SshTransport
 		public static void y(EcdsaKey key, SshPacket blob)
 		{
 			string curve = key.U == 0 ? "nistp256" : key.U == 1 ? "nistp384" : "nistp521";
-			blob.Yn("ecdsa-sha2-" + curve);
-			blob.Yn(curve);
-			blob.YE(key.K(false));
+			blob.WriteString("ecdsa-sha2-" + curve);
+			blob.WriteString(curve);
+			blob.WriteBinaryString(key.K(false));
 		}
 	}
 
@@ -328,9 +328,9 @@ namespace SshTransport
 			if (rsa == null) throw new SshException(1032, "Only RSA X.509 host keys are supported.");
 			RSAParameters parameters = rsa.ExportParameters(false);
 			SshPacket packet = new SshPacket();
-			packet.Yn("ssh-rsa");
-			packet.YE(new BigNumber(1, parameters.Exponent).P());
-			packet.YE(new BigNumber(1, parameters.Modulus).P());
+			packet.WriteString("ssh-rsa");
+			packet.WriteBinaryString(new BigNumber(1, parameters.Exponent).P());
+			packet.WriteBinaryString(new BigNumber(1, parameters.Modulus).P());
 			blob = packet.O();
 			publicKey = ReadBlob(blob, out keyType);
 		}
@@ -408,31 +408,31 @@ namespace SshTransport
 		private static PublicKeyMaterial ReadBlob(byte[] data, out int type)
 		{
 			SshPacket reader = new SshPacket(data);
-			string algorithm = reader.xy();
+			string algorithm = reader.ReadString();
 			PublicKeyMaterial key;
 			if (algorithm == "ssh-rsa")
 			{
 				RsaPublicKeyMaterial rsa = new RsaPublicKeyMaterial();
-				rsa.Exponent = new BigNumber(reader.xr());
-				rsa.Modulus = new BigNumber(reader.xr());
+				rsa.Exponent = new BigNumber(reader.ReadBinaryString());
+				rsa.Modulus = new BigNumber(reader.ReadBinaryString());
 				key = rsa; type = 1;
 			}
 			else if (algorithm == "ssh-dss")
 			{
 				DsaPublicKeyMaterial dsa = new DsaPublicKeyMaterial();
 				dsa.Domain = new DsaParameters();
-				dsa.Domain.P = new BigNumber(reader.xr());
-				dsa.Domain.Q = new BigNumber(reader.xr());
-				dsa.Domain.G = new BigNumber(reader.xr());
-				dsa.Y = new BigNumber(reader.xr());
+				dsa.Domain.P = new BigNumber(reader.ReadBinaryString());
+				dsa.Domain.Q = new BigNumber(reader.ReadBinaryString());
+				dsa.Domain.G = new BigNumber(reader.ReadBinaryString());
+				dsa.Y = new BigNumber(reader.ReadBinaryString());
 				key = dsa; type = 2;
 			}
 			else if (algorithm.StartsWith("ecdsa-sha2-nistp"))
 			{
 				EcPublicKeyMaterial ec = new EcPublicKeyMaterial();
-				string curve = reader.xy();
+				string curve = reader.ReadString();
 				ec.Curve = curve == "nistp256" ? 0 : curve == "nistp384" ? 1 : 2;
-				byte[] point = reader.xr();
+				byte[] point = reader.ReadBinaryString();
 				ec.X = new byte[CurveHelper.G(ec.Curve)];
 				ec.Y = new byte[CurveHelper.G(ec.Curve)];
 				CurveHelper.O(point, ref ec.X, ref ec.Y);
@@ -441,7 +441,7 @@ namespace SshTransport
 			else if (algorithm == "ssh-ed25519")
 			{
 				EdPublicKeyMaterial ed = new EdPublicKeyMaterial();
-				ed.Key = reader.xr();
+				ed.Key = reader.ReadBinaryString();
 				key = ed; type = 4;
 			}
 			else

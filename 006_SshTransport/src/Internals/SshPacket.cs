@@ -4,10 +4,11 @@ using System.Text;
 namespace SshTransport
 {
 	/// <summary>
-	/// An SSH message in the binary forms of RFC 4251: written at the end (JK uint32, JE/Jf byte,
-	/// Jn boolean, Yn/X text string, YE/j byte string, r/X raw bytes, Yf random bytes) and read from
-	/// a position (xi uint32, YS unsigned of n bytes, xT uint64, E boolean, xy/YK text string, xr
-	/// byte string, Yb raw bytes). Numbers are big-endian; a string is its uint32 length and bytes.
+	/// An SSH message in the binary forms of RFC 4251: written at the end (WriteUInt32, JE/Jf byte,
+	/// WriteBoolean, WriteString/X text string, WriteBinaryString/j byte string, r/X raw bytes,
+	/// WriteRandomBytes) and read from a position (ReadUInt32, ReadUnsigned of n bytes, ReadUInt64,
+	/// E boolean, ReadString text string, ReadBinaryString byte string, ReadBytes raw bytes).
+	/// Numbers are big-endian; a string is its uint32 length and bytes.
 	/// </summary>
 	internal class SshPacket
 	{
@@ -45,9 +46,9 @@ namespace SshTransport
 
 		public void Jf(byte value) { Ensure(1); data[length++] = value; }
 		public void JE(int value) { Jf((byte)value); }
-		public void Jn(bool value) { Jf((byte)(value ? 1 : 0)); }
+		public void WriteBoolean(bool value) { Jf((byte)(value ? 1 : 0)); }
 
-		public void JK(int value)
+		public void WriteUInt32(int value)
 		{
 			Ensure(4);
 			ByteUtil.w(value & 0xffffffffL, data, length, 4);
@@ -65,14 +66,14 @@ namespace SshTransport
 
 		public void j(byte[] bytes, int offset, int count)
 		{
-			JK(count);
+			WriteUInt32(count);
 			X(bytes, offset, count);
 		}
 
-		public void YE(byte[] bytes) { j(bytes, 0, bytes.Length); }
-		public void X(string text, string encoding) { YE(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
-		public void Yn(string text) { X(text, "UTF-8"); }
-		public void Yf(int count) { r(CryptoUtil.ME(count)); }
+		public void WriteBinaryString(byte[] bytes) { j(bytes, 0, bytes.Length); }
+		public void X(string text, string encoding) { WriteBinaryString(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
+		public void WriteString(string text) { X(text, "UTF-8"); }
+		public void WriteRandomBytes(int count) { r(CryptoUtil.ME(count)); }
 
 		// reading
 
@@ -93,7 +94,7 @@ namespace SshTransport
 
 		public bool E() { Need(1); return data[position++] != 0; }
 
-		public long YS(int count)
+		public long ReadUnsigned(int count)
 		{
 			Need(count);
 			long value = 0;
@@ -101,10 +102,10 @@ namespace SshTransport
 			return value;
 		}
 
-		public int xi() { return (int)YS(4); }
-		public long xT() { return YS(8); }
+		public int ReadUInt32() { return (int)ReadUnsigned(4); }
+		public long ReadUInt64() { return ReadUnsigned(8); }
 
-		public byte[] Yb(int count)
+		public byte[] ReadBytes(int count)
 		{
 			Need(count);
 			byte[] result = ByteUtil.CopyRange(data, position, count);
@@ -112,9 +113,9 @@ namespace SshTransport
 			return result;
 		}
 
-		public byte[] xr() { return Yb(xi()); }
-		public string YK(string encoding) { return Encoding.GetEncoding(encoding).GetString(xr()); }
-		public string xy() { return YK("UTF-8"); }
+		public byte[] ReadBinaryString() { return ReadBytes(ReadUInt32()); }
+		public string ReadString(string encoding) { return Encoding.GetEncoding(encoding).GetString(ReadBinaryString()); }
+		public string ReadString() { return ReadString("UTF-8"); }
 
 		// the whole
 
