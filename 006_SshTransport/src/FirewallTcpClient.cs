@@ -60,7 +60,7 @@ namespace SshTransport
 		public string cipherSuiteList = "*";
 		public int enabledProtocols = 4032;
 		public int tlsBufferSize = 1024;
-		private Certificate2 serverCertificate = null;
+		private TlsCertificate serverCertificate = null;
 		private ConnectionOptions connectionOptions = null;
 		private object sslSession = null;
 		private string tls12SignatureAlgorithms = "sha1-rsa,sha1-dsa,sha224-rsa,sha224-dsa,sha256-rsa,sha256-dsa,sha384-rsa,sha384-dsa,sha512-rsa,sha512-dsa";
@@ -70,9 +70,9 @@ namespace SshTransport
 		private string tls13SignatureAlgorithms = "rsa_pkcs1_sha256,rsa_pkcs1_sha384,rsa_pkcs1_sha512";
 		private string tls13DheGroups = "ffdhe_2048,ffdhe_3072";
 		public string sslProvider = "*";
-		private Certificate2 cachedCertificate = null;
-		protected internal Certificate2 preferredCertificate = null;
-		protected internal Certificate2 sslCertificate = null;
+		private TlsCertificate cachedCertificate = null;
+		protected internal TlsCertificate preferredCertificate = null;
+		protected internal TlsCertificate sslCertificate = null;
 		protected internal int handshakeState = 0;
 		private int sslMode = 3;
 		protected internal int effectiveSslMode = 3;
@@ -303,7 +303,7 @@ namespace SshTransport
 				{
 					return ByteUtil.D(GetFirewallData());
 				}
-				SetFirewallData(ByteUtil.KK(config.T()));
+				SetFirewallData(ByteUtil.GetUtf8Bytes(config.T()));
 			}
 			else if (config.O("FirewallListener"))
 			{
@@ -895,7 +895,7 @@ namespace SshTransport
 				{
 					// When an idle limit (bzf) is set, the connection is closed once bzg + bzf * M
 					// is reached.
-					long remaining = bzg + bzf * M - ArrayUtil.U();
+					long remaining = bzg + bzf * M - ArrayUtil.NowMillis();
 					if (remaining <= 0L)
 					{
 						OpenConnection(false, false);
@@ -1081,19 +1081,19 @@ namespace SshTransport
 			useDefaultCredentials = value;
 		}
 
-		public Certificate2 GetCachedCertificate()
+		public TlsCertificate GetCachedCertificate()
 		{
-			Certificate2 value = cachedCertificate;
+			TlsCertificate value = cachedCertificate;
 			return value;
 		}
 
-		public Certificate2 GetSslCertificate()
+		public TlsCertificate GetSslCertificate()
 		{
-			Certificate2 value = sslCertificate;
+			TlsCertificate value = sslCertificate;
 			return value;
 		}
 
-		public void SetSslCertificate(Certificate2 certificate)
+		public void SetSslCertificate(TlsCertificate certificate)
 		{
 			if (certificate != null)
 			{
@@ -1167,9 +1167,9 @@ namespace SshTransport
 			return value;
 		}
 
-		public Certificate2 GetServerCertificate()
+		public TlsCertificate GetServerCertificate()
 		{
-			Certificate2 value = serverCertificate;
+			TlsCertificate value = serverCertificate;
 			return value;
 		}
 
@@ -1349,7 +1349,7 @@ namespace SshTransport
 				{
 					// The given range is copied. A null array stores the shared empty value.
 					firewallData = new byte[length];
-					ArrayUtil.O(data, offset, firewallData, 0, length);
+					ArrayUtil.Copy(data, offset, firewallData, 0, length);
 				}
 			}
 		}
@@ -1841,7 +1841,7 @@ namespace SshTransport
 				}
 				catch (System.IO.IOException ex)
 				{
-					throw new ConnectionException(305, "Cannot read from stream: " + ConnectionException.T(ex));
+					throw new ConnectionException(305, "Cannot read from stream: " + ConnectionException.GetMessage(ex));
 				}
 			}
 			finally
@@ -2123,7 +2123,7 @@ namespace SshTransport
 				request = request + "Proxy-Authorization: Basic " + authorization + "\r\n";
 			}
 			request += BuildUserAgentHeader();
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2237,7 +2237,7 @@ namespace SshTransport
 			}
 			catch (Exception ex)
 			{
-				throw new ConnectionException(0, ConnectionException.T(ex));
+				throw new ConnectionException(0, ConnectionException.GetMessage(ex));
 			}
 			return result;
 		}
@@ -2253,7 +2253,7 @@ namespace SshTransport
 			// Keep-Alive is needed because NTLM authenticates the connection itself, so the
 			// challenge must be answered on the same socket.
 			string request = "CONNECT " + remoteHost + ":" + remotePort + " HTTP/1.0\r\nProxy-Authorization: " + GetProxyAuthScheme() + " " + token + "\r\nProxy-Connection: Keep-Alive\r\n" + BuildUserAgentHeader() + "\r\n";
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2265,7 +2265,7 @@ namespace SshTransport
 		{
 			// The first digest CONNECT carries no credentials. It only draws the 407 challenge.
 			string request = "CONNECT " + remoteHost + ":" + remotePort + " HTTP/1.0\r\nHost: " + remoteHost + ":" + remotePort + "\r\nContent-Length: 0\r\nProxy-Connection: Keep-Alive\r\nPragma: no-cache\r\n" + BuildUserAgentHeader() + "\r\n";
-			WriteBytes(ByteUtil.KK(request));
+			WriteBytes(ByteUtil.GetUtf8Bytes(request));
 			if (firewallData.Length > 0)
 			{
 				WriteBytes(firewallData);
@@ -2392,7 +2392,7 @@ namespace SshTransport
 					}
 					catch (Exception ex)
 					{
-						throw new ConnectionException(118, "Failed to parse trunked length: " + ConnectionException.T(ex));
+						throw new ConnectionException(118, "Failed to parse trunked length: " + ConnectionException.GetMessage(ex));
 					}
 					break;
 				case 3:
@@ -2430,7 +2430,7 @@ namespace SshTransport
 					digestAuth.SetRequestInfo("CONNECT", firewall.A(), PlatformInfo.byt);
 					string authorization = digestAuth.BuildAuthorizationHeader();
 					string request = "CONNECT " + GetRemoteHost() + ":" + GetRemotePort() + " HTTP/1.0\r\nContent-Length: 0\r\nProxy-Connection: Keep-Alive\r\nPragma: no-cache\r\nProxy-Authorization: " + authorization + "\r\n" + BuildUserAgentHeader() + "\r\n";
-					WriteBytes(ByteUtil.KK(request));
+					WriteBytes(ByteUtil.GetUtf8Bytes(request));
 					proxyState = 5;
 					break;
 				case 5:
@@ -2552,7 +2552,7 @@ namespace SshTransport
 						}
 						string token = GenerateAuthToken(GetProxyAuthScheme(), firewall.X(), firewall.H(), GetRemoteHost(), responseBuffer.S());
 						string request = "CONNECT " + GetRemoteHost() + ":" + GetRemotePort() + " HTTP/1.0\r\nProxy-Authorization: " + GetProxyAuthScheme() + " " + token + "\r\nProxy-Connection: Keep-Alive\r\n" + BuildUserAgentHeader() + "\r\n";
-						WriteBytes(ByteUtil.KK(request));
+						WriteBytes(ByteUtil.GetUtf8Bytes(request));
 						// The body counters are cleared so the final response, read in states 4
 						// and 5, starts from zero.
 						chunked = false;
@@ -2617,7 +2617,7 @@ namespace SshTransport
 					throw new ConnectionException(118, "Firewall error. Only resolved ip addresses are accepted.");
 				}
 			}
-			byte[] user = ByteUtil.KK(firewall.X());
+			byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
 			// Request layout: version 4, command 1 (connect), 2-byte port in big-endian order,
 			// 4-byte IPv4 address, user id, and a terminating zero. For example, user "bob" gives
 			// 3 + 9 = 12 bytes.
@@ -2626,8 +2626,8 @@ namespace SshTransport
 			request[1] = 1;
 			request[2] = (byte)(remotePort >> 8);
 			request[3] = (byte)(remotePort & 255);
-			ArrayUtil.O(address, 1, request, 4, 4);
-			ArrayUtil.O(user, 0, request, 8, user.Length);
+			ArrayUtil.Copy(address, 1, request, 4, 4);
+			ArrayUtil.Copy(user, 0, request, 8, user.Length);
 			request[request.Length - 1] = 0;
 			WriteBytes(request);
 		}
@@ -2671,7 +2671,7 @@ namespace SshTransport
 				{
 					throw;
 				}
-				byte[] user = ByteUtil.KK(firewall.X());
+				byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
 				byte[] address = EncodeSocksAddress(remoteHost);
 				int addressLength = address.Length;
 				byte[] request = new byte[8 + user.Length + 1 + (addressLength - 2) + 1];
@@ -2681,9 +2681,9 @@ namespace SshTransport
 				request[3] = (byte)(remotePort & 255);
 				request[4] = request[5] = request[6] = 0;
 				request[7] = 1;
-				ArrayUtil.O(user, 0, request, 8, user.Length);
+				ArrayUtil.Copy(user, 0, request, 8, user.Length);
 				request[8 + user.Length] = 0;
-				ArrayUtil.O(address, 2, request, 9 + user.Length, addressLength - 2);
+				ArrayUtil.Copy(address, 2, request, 9 + user.Length, addressLength - 2);
 				request[request.Length - 1] = 0;
 				WriteBytes(request);
 			}
@@ -2702,17 +2702,17 @@ namespace SshTransport
 
 		private void SendSocks5Credentials()
 		{
-			byte[] user = ByteUtil.KK(firewall.X());
-			byte[] password = ByteUtil.KK(firewall.H());
+			byte[] user = ByteUtil.GetUtf8Bytes(firewall.X());
+			byte[] password = ByteUtil.GetUtf8Bytes(firewall.H());
 			// Username/password sub-negotiation: version 1, a one-byte length before each field,
 			// so each field is limited to 255 bytes. Longer values have their length byte
 			// truncated.
 			byte[] request = new byte[3 + user.Length + password.Length];
 			request[0] = 1;
 			request[1] = (byte)user.Length;
-			ArrayUtil.O(user, 0, request, 2, user.Length);
+			ArrayUtil.Copy(user, 0, request, 2, user.Length);
 			request[2 + user.Length] = (byte)password.Length;
-			ArrayUtil.O(password, 0, request, 3 + user.Length, password.Length);
+			ArrayUtil.Copy(password, 0, request, 3 + user.Length, password.Length);
 			WriteBytes(request);
 		}
 
@@ -2752,7 +2752,7 @@ namespace SshTransport
 				address = new byte[length + 2];
 				address[0] = 3;
 				address[1] = length;
-				ArrayUtil.O(ByteUtil.KK(host), 0, address, 2, length);
+				ArrayUtil.Copy(ByteUtil.GetUtf8Bytes(host), 0, address, 2, length);
 			}
 			return address;
 		}
@@ -2792,7 +2792,7 @@ namespace SshTransport
 			request[0] = 5;
 			request[1] = 1;
 			request[2] = 0;
-			ArrayUtil.O(address, 0, request, 3, length);
+			ArrayUtil.Copy(address, 0, request, 3, length);
 			request[3 + length] = (byte)(remotePort >> 8);
 			request[4 + length] = (byte)(remotePort & 255);
 			WriteBytes(request);
@@ -2808,7 +2808,7 @@ namespace SshTransport
 			request[0] = 5;
 			request[1] = 2;
 			request[2] = 0;
-			ArrayUtil.O(address, 0, request, 3, length);
+			ArrayUtil.Copy(address, 0, request, 3, length);
 			request[3 + length] = 0;
 			request[4 + length] = 0;
 			WriteBytes(request);
@@ -3300,14 +3300,14 @@ namespace SshTransport
 					{
 						// The deadline is in milliseconds. For example, a 20 s timeout gives now +
 						// 20000.
-						long deadline = ArrayUtil.U() + timeout * 1000;
+						long deadline = ArrayUtil.NowMillis() + timeout * 1000;
 						int startState = state;
 						// The loop waits until the handshake finishes or the connection state
 						// changes. A drop to 0 means the peer closed, and the TLS client's own
 						// error is rethrown when it has one.
 						while (handshakeState != 3 && state == startState)
 						{
-							WaitWithTimeout((int)(deadline - ArrayUtil.U()));
+							WaitWithTimeout((int)(deadline - ArrayUtil.NowMillis()));
 						}
 						if (state == 0)
 						{
@@ -3517,8 +3517,8 @@ namespace SshTransport
 				WaitForEventQueue();
 				return;
 			}
-			Certificate2 cached = this.GetCachedCertificate();
-			Certificate2 received = new Certificate2(certificateData);
+			TlsCertificate cached = this.GetCachedCertificate();
+			TlsCertificate received = new TlsCertificate(certificateData);
 			// acceptAnyServerCert overrides every check. A cached certificate or a preferred
 			// certificate is accepted only if its encoding is "*" or exactly matches the server's.
 			if (acceptAnyServerCert)
@@ -3820,7 +3820,7 @@ namespace SshTransport
 			Socks4Errors = errors;
 			// A cached or preferred certificate whose encoding is "*" accepts any server
 			// certificate.
-			AnyCertificateMarker = ByteUtil.KK("*");
+			AnyCertificateMarker = ByteUtil.GetUtf8Bytes("*");
 		}
 	}
 }

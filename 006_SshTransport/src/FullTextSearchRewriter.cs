@@ -12,7 +12,7 @@ namespace SshTransport
 				SqlFormulaColumn sqlFormulaColumn = (SqlFormulaColumn)criteria.GetLeft();
 				// Only a SEARCH call with at least two arguments is rewritten; others pass through
 				// to the base rewriter.
-				if (SecurityHelpers.np("SEARCH", sqlFormulaColumn.GetColumnName()))
+				if (SecurityHelpers.MatchesWildcard("SEARCH", sqlFormulaColumn.GetColumnName()))
 				{
 					SqlCollection<SqlExpression> expressions = sqlFormulaColumn.GetParameters();
 					if (expressions.Size() >= 2)
@@ -36,11 +36,11 @@ namespace SshTransport
 			string result = "IN NATURAL LANGUAGE MODE";
 			string result2 = "IN BOOLEAN MODE";
 			string result3;
-			if (SecurityHelpers.np("NATURAL", mode))
+			if (SecurityHelpers.MatchesWildcard("NATURAL", mode))
 			{
 				result3 = result;
 			}
-			else if (SecurityHelpers.np("BOOLEAN", mode))
+			else if (SecurityHelpers.MatchesWildcard("BOOLEAN", mode))
 			{
 				result3 = result2;
 			}
@@ -48,7 +48,7 @@ namespace SshTransport
 			{
 				// An unset mode falls back to natural language mode; any other unrecognized value
 				// throws.
-				if (SecurityHelpers.mg(mode))
+				if (SecurityHelpers.IsNullOrEmpty(mode))
 				{
 					result3 = result;
 					return result3;
@@ -58,7 +58,7 @@ namespace SshTransport
 				{
 					mode
 				};
-				throw new Exception(SecurityHelpers.iK(format, arg));
+				throw new Exception(SecurityHelpers.FormatTemplate(format, arg));
 			}
 			return result3;
 		}

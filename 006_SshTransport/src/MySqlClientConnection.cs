@@ -48,7 +48,7 @@ namespace SshTransport {
     private IValueConverter converter;
     private static object   syncRoot = new object();
 
-    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme) {
+    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint) {
       string                connectionSetting = "0";
 
       connection = dataConnection;
@@ -69,15 +69,15 @@ namespace SshTransport {
         converter.SetCulture(((DataConnectionHandle)connection).GetContext().GetName());
       }
 
-      Initialize(serverName, serverPort, databaseName, userName, userPassword, useProxy, proxyServer, proxyPort, proxyUser, proxyPassword, proxyAuthScheme, connectionSetting);
+      Initialize(serverName, serverPort, databaseName, userName, userPassword, useSshTunnel, sshServer, sshPort, sshUser, sshPassword, sshFingerprint, connectionSetting);
     }
 
-    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme, bool legacy) :
-        this(dataConnection, serverName, serverPort, databaseName, userName, userPassword, useProxy, proxyServer, proxyPort, proxyUser, proxyPassword, proxyAuthScheme) {
+    public MySqlClientConnection(IDataConnection dataConnection, string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint, bool legacy) :
+        this(dataConnection, serverName, serverPort, databaseName, userName, userPassword, useSshTunnel, sshServer, sshPort, sshUser, sshPassword, sshFingerprint) {
       legacyMode = legacy;
     }
 
-    public void Initialize(string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useProxy, string proxyServer, int proxyPort, string proxyUser, string proxyPassword, string proxyAuthScheme, string connectionSetting) {
+    public void Initialize(string serverName, int serverPort, string databaseName, string userName, string userPassword, bool useSshTunnel, string sshServer, int sshPort, string sshUser, string sshPassword, string sshFingerprint, string connectionSetting) {
       server.SetText(serverName);
       port = serverPort;
       database.SetText(databaseName);
@@ -106,24 +106,24 @@ namespace SshTransport {
       firewallType = 0;
       timeout = 30;
       session = new CharsetMap();
-      session.SetServerCharsetId(763525);
-      session.SetClientCharsetId(0);
+      session.SetClientCapabilities(763525);
+      session.SetServerCapabilities(0);
       serverCharacterSet = 0;
       logger = new SqlLogger();
       messenger = new MySqlMessenger(server.GetText(), port);
-      messenger.SetNamedSetting(connectionSetting);
+      messenger.SetConnectionName(connectionSetting);
 
       if (connection is IConnectionListener) {
         messenger.SetConnectionHandler((IConnectionListener)connection);
       }
 
-      if (useProxy) {
-        messenger.SetKeepAlive(true);
-        messenger.SetClientOption(proxyServer);
-        messenger.SetIntegerOption(proxyPort);
-        messenger.SetNamedOption(proxyUser);
-        messenger.SetTextOption(proxyPassword);
-        messenger.SetSessionOption(proxyAuthScheme);
+      if (useSshTunnel) {
+        messenger.SetUseSsh(true);
+        messenger.SetSshHost(sshServer);
+        messenger.SetSshPort(sshPort);
+        messenger.SetSshUser(sshUser);
+        messenger.SetSshPassword(sshPassword);
+        messenger.SetSshFingerprint(sshFingerprint);
       }
 
       parameterCache = new ObjectList<TableParameters>();
@@ -238,23 +238,23 @@ namespace SshTransport {
       int              flags;
 
       currentSession = session;
-      existing = currentSession.GetConnectionSettings();
+      existing = currentSession.GetMessenger();
 
       if (existing == null) {
-        session.SetConnectionSettings(messenger);
+        session.SetMessenger(messenger);
       }
 
       host = server.GetText();
 
       // Any colon in the host name is taken as an IPv6 literal.
       if (host != null && host.IndexOf(":") > -1) {
-        messenger.GetConnectionProperty("UseIPv6=true");
+        messenger.Config("UseIPv6=true");
       } else {
-        messenger.GetConnectionProperty("UseIPv6=false");
+        messenger.Config("UseIPv6=false");
       }
 
-      messenger.SetSettingText(server.GetText());
-      messenger.SetIntSetting(port);
+      messenger.SetHost(server.GetText());
+      messenger.SetPort(port);
 
       if (logger.IsLoggingEnabled()) {
         messenger.SetTracer(logger);
@@ -268,43 +268,43 @@ namespace SshTransport {
       // Setting a client certificate turns on TLS even when useSSL is false.
       if (secure || !SecurityHelpers.IsNullOrEmpty(sslClientCert)) {
         secure = true;
-        messenger.SetServerVersion("EXPLICIT");
+        messenger.SetSslStartMode("EXPLICIT");
 
         if (!SecurityHelpers.IsNullOrEmpty(sslClientCert)) {
-          messenger.Authenticate(sslClientCertType, sslClientCert, sslClientCertPassword, sslClientCertSubject);
+          messenger.SetSslClientCert(sslClientCertType, sslClientCert, sslClientCertPassword, sslClientCertSubject);
         }
 
-        messenger.SetLocale(sslServerCert);
+        messenger.SetSslServerCert(sslServerCert);
       } else {
-        messenger.SetServerVersion("NONE");
+        messenger.SetSslStartMode("NONE");
       }
 
       if (firewallHost.GetLength() > 0) {
-        messenger.SetSslMode(firewallHost.GetText());
-        messenger.SetBufferSize(firewallPort);
-        messenger.SetMaxPacket(firewallType);
+        messenger.SetFirewallHost(firewallHost.GetText());
+        messenger.SetFirewallPort(firewallPort);
+        messenger.SetFirewallType(firewallType);
 
         if (firewallUser.GetLength() > 0) {
-          messenger.SetCharset(firewallUser.GetText());
-          messenger.SetSqlMode(firewallPassword.GetText());
+          messenger.SetFirewallUser(firewallUser.GetText());
+          messenger.SetFirewallPassword(firewallPassword.GetText());
         }
       }
 
       // The capability bits must be set before OpenSocket and PerformHandshake. Both the SSL
       // request and the handshake response send these values.
       if (secure) {
-        flags = session.GetServerCharsetId();
-        session.SetServerCharsetId(flags | (int)CapabilityFlags.Ssl);
+        flags = session.GetClientCapabilities();
+        session.SetClientCapabilities(flags | (int)CapabilityFlags.Ssl);
       }
 
       if (database.GetLength() > 0) {
-        flags = session.GetServerCharsetId();
-        session.SetServerCharsetId(flags | (int)CapabilityFlags.ConnectWithDb);
+        flags = session.GetClientCapabilities();
+        session.SetClientCapabilities(flags | (int)CapabilityFlags.ConnectWithDb);
       }
 
       if (useSsh) {
         if (!SecurityHelpers.IsNullOrEmpty(sshClientCert)) {
-          messenger.ConnectTo(sshClientCertType, sshClientCert, sshClientCertPassword, sshClientCertSubject);
+          messenger.SetSshClientCert(sshClientCertType, sshClientCert, sshClientCertPassword, sshClientCertSubject);
         }
       }
 
@@ -340,7 +340,7 @@ namespace SshTransport {
         return;
       }
 
-      MySqlMessenger current = session.GetConnectionSettings();
+      MySqlMessenger current = session.GetMessenger();
 
       if (current != null) {
         try {
@@ -351,7 +351,7 @@ namespace SshTransport {
           logger.Log(0, "Error", MySqlError.GetExceptionMessage(ex));
         }
 
-        current.SetAutoCommit(false);
+        current.SetConnected(false);
         current.GetReceiver().ReleaseOwnerBuffers();
       }
 
@@ -385,7 +385,7 @@ namespace SshTransport {
       if (results.Next()) {
         // Column 2 of the SHOW CREATE result holds the routine's definition text. When it is
         // empty, the routine is treated as unknown.
-        string definition = (string)results.GetValue(2, (int)FieldType.String);
+        string definition = (string)results.GetValue(2, FieldType.String);
 
         if (SecurityHelpers.IsNullOrEmpty(definition)) {
           throw LocalizedMessages.CreateException("CallSP", "Unknown store procedure '{0}'.", table.GetFullName());
@@ -447,7 +447,7 @@ namespace SshTransport {
     }
 
     private void OpenSocket() {
-      messenger.SetAutoCommit(true);
+      messenger.SetConnected(true);
       messenger.ReadResponse();
     }
 
@@ -475,15 +475,15 @@ namespace SshTransport {
           byte marker = packet[4];
 
           if (marker == 255) {
-            ColumnDefinition error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
+            ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), session.GetServerCapabilities(), CharsetInfo.DefaultEncoding);
 
             // Server error 1053 is raised as a ServerException instead of the generic localized
             // one. The same split is applied to the final auth reply.
-            if (error.GetColumnType() == 1053) {
-              throw new ServerException("Handshake", error.GetColumnName());
+            if (error.GetErrorCode() == 1053) {
+              throw new ServerException("Handshake", error.GetMessage());
             } else {
-              logger.Log(3, "Handshake", error.GetColumnName());
-              throw LocalizedMessages.CreateException("Handshake", error.GetColumnName());
+              logger.Log(3, "Handshake", error.GetMessage());
+              throw LocalizedMessages.CreateException("Handshake", error.GetMessage());
             }
           }
         }
@@ -494,7 +494,7 @@ namespace SshTransport {
         handshake = new HandshakePacket();
         ProtocolHelper.ReadHandshakeV10(packet, length, handshake);
 
-        session.SetClientCharsetId(handshake.GetCapabilities());
+        session.SetServerCapabilities(handshake.GetCapabilities());
         serverCharacterSet = handshake.GetCharacterSet();
 
         // The SSL request must go out before the handshake response, using sequence 1. The
@@ -502,20 +502,20 @@ namespace SshTransport {
         // credentials are written.
         if (secure) {
           writer = new PacketWriter();
-          ProtocolHelper.WriteSslRequestPacket(session.GetServerCharsetId(), maxPacketSize, writer);
+          ProtocolHelper.WriteSslRequestPacket(session.GetClientCapabilities(), maxPacketSize, writer);
           logger.Log(3, "Handshake", "SSL request packet is sending.");
           SendPacket(messenger, writer, sequence++, false);
           logger.Log(3, "Handshake", "Switching SSL mode.");
-          messenger.CloseConnection();
+          messenger.StartSsl();
           logger.Log(3, "Handshake", "SSL Mode ready.");
         }
 
         String         pluginName = handshake.GetAuthPluginName();
         Byte[]         scramble = handshake.GetScramble();
-        int          clientFlags = session.GetClientCharsetId();
-        int          serverFlags = session.GetServerCharsetId();
+        int          serverFlags = session.GetServerCapabilities();
+        int          clientFlags = session.GetClientCapabilities();
         writer = new PacketWriter();
-        ProtocolHelper.WriteHandshakeResponse(pluginName, scramble, scramble.Length, clientFlags, serverFlags, maxPacketSize, user.GetText(), password.GetText(), database.GetText(), writer);
+        ProtocolHelper.WriteHandshakeResponse(pluginName, scramble, scramble.Length, serverFlags, clientFlags, maxPacketSize, user.GetText(), password.GetText(), database.GetText(), writer);
         logger.Log(3, "Handshake", "Handshake response packet is sending.");
         SendPacket(messenger, writer, sequence, true);
 
@@ -576,16 +576,16 @@ namespace SshTransport {
         if (packetType == 0) {
           logger.Log(3, "Handshake", "Handshake OK.");
         } else if (packetType == 255) {
-          ColumnDefinition         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetClientCharsetId(), CharsetInfo.DefaultEncoding);
-          String          message = error.GetColumnName();
+          ErrorPacket         error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), session.GetServerCapabilities(), CharsetInfo.DefaultEncoding);
+          String          message = error.GetMessage();
 
           logger.Log(0, "Error", message);
 
-          if (error.GetColumnType() == 1053) {
+          if (error.GetErrorCode() == 1053) {
             throw new ServerException("Handshake", message);
           }
 
-          throw new SerializationException("Handshake", "[" + error.GetTableName() + "] " + message);
+          throw new SerializationException("Handshake", "[" + error.GetSqlState() + "] " + message);
         } else {
           String          message = "Response: Unexpected packet from server.";
           logger.Log(0, "Error", message);
@@ -740,8 +740,8 @@ namespace SshTransport {
       statement.Execute(results);
 
       while (results.Next()) {
-        name = (String)results.GetValue(0, (int)FieldType.String);
-        value = (String)results.GetValue(1, (int)FieldType.String);
+        name = (String)results.GetValue(0, FieldType.String);
+        value = (String)results.GetValue(1, FieldType.String);
 
         if (name != null && value != null) {
           map.AddJavaCharsetMapping(name, value);
@@ -765,8 +765,8 @@ namespace SshTransport {
       statement.Execute(results);
 
       while (results.Next()) {
-        id = (int)(results.GetValue(2, (int)FieldType.Int32) ?? 0);
-        name = (String)results.GetValue(1, (int)FieldType.String);
+        id = (int)(results.GetValue(2, FieldType.Int32) ?? 0);
+        name = (String)results.GetValue(1, FieldType.String);
 
         if (name != null) {
           map.AddCodePageMapping(id, name);
@@ -1006,71 +1006,71 @@ namespace SshTransport {
     private static int ParseCertStoreType(string value) {
       if (value != null) {
         if (PathHelpers.EqualsIgnoreCase(value, "USER")) {
-          return (int)CertStoreType.User;
+          return CertStoreType.User;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "MACHINE")) {
-          return (int)CertStoreType.Machine;
+          return CertStoreType.Machine;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PFXFILE")) {
-          return (int)CertStoreType.PfxFile;
+          return CertStoreType.PfxFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PFXBLOB")) {
-          return (int)CertStoreType.PfxBlob;
+          return CertStoreType.PfxBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "JKSFILE")) {
-          return (int)CertStoreType.JksFile;
+          return CertStoreType.JksFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "JKSBLOB")) {
-          return (int)CertStoreType.JksBlob;
+          return CertStoreType.JksBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PEMKEY_FILE")) {
-          return (int)CertStoreType.PemKeyFile;
+          return CertStoreType.PemKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PEMKEY_BLOB")) {
-          return (int)CertStoreType.PemKeyBlob;
+          return CertStoreType.PemKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PUBLIC_KEY_FILE")) {
-          return (int)CertStoreType.PublicKeyFile;
+          return CertStoreType.PublicKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PUBLIC_KEY_BLOB")) {
-          return (int)CertStoreType.PublicKeyBlob;
+          return CertStoreType.PublicKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "SSHPUBLIC_KEY_FILE")) {
-          return (int)CertStoreType.SshPublicKeyFile;
+          return CertStoreType.SshPublicKeyFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "SSHPUBLIC_KEY_BLOB")) {
-          return (int)CertStoreType.SshPublicKeyBlob;
+          return CertStoreType.SshPublicKeyBlob;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "P7BFILE")) {
-          return (int)CertStoreType.P7bFile;
+          return CertStoreType.P7bFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "PPKFILE")) {
-          return (int)CertStoreType.PpkFile;
+          return CertStoreType.PpkFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "XMLFILE")) {
-          return (int)CertStoreType.XmlFile;
+          return CertStoreType.XmlFile;
         }
 
         if (PathHelpers.EqualsIgnoreCase(value, "XMLBLOB")) {
-          return (int)CertStoreType.XmlBlob;
+          return CertStoreType.XmlBlob;
         }
       }
 
-      return (int)CertStoreType.User;
+      return CertStoreType.User;
     }
   }
 }

@@ -55,7 +55,7 @@ namespace SshTransport
 					return false;
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void SetAutoCommit(bool newValue)
@@ -70,7 +70,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("SET autocommit=" + (newValue ? "1" : "0"), 1, this.connection);
 				ms.S();
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void BeginTransaction()
@@ -86,7 +86,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("BEGIN", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void CommitTransaction()
@@ -101,7 +101,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("COMMIT", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void RollbackTransaction()
@@ -116,7 +116,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("ROLLBACK", 1, this.connection);
 				ms.S();
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 		
 		public int GetIsolationLevel()
@@ -165,7 +165,7 @@ namespace SshTransport
 				QueryContext ms = new QueryContext("SET SESSION TRANSACTION ISOLATION LEVEL " + level, 1, this.connection);
 				ms.S();
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public void Reset()
@@ -239,7 +239,7 @@ namespace SshTransport
 			buffer.Append("SELECT TABLE_CATALOG AS `catalog`, TABLE_SCHEMA AS `schema`, TABLE_NAME AS `name` FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_TYPE='BASE TABLE'");
 			// When the database name is empty, no schema filter is added and base tables from
 			// every database are listed.
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" AND TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -281,7 +281,7 @@ namespace SshTransport
 
 				return tableInfo.T(typeof(TableInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public TableInfo[] GetViews(String catalog, String schema, String table)
@@ -299,7 +299,7 @@ namespace SshTransport
 
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("select TABLE_CATALOG AS `catalog`, TABLE_SCHEMA AS `schema`, TABLE_NAME AS `name`, IS_UPDATABLE, VIEW_DEFINITION AS definition FROM INFORMATION_SCHEMA.VIEWS");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" WHERE TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -341,7 +341,7 @@ namespace SshTransport
 
 				return tableInfo.T(typeof(TableInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 		
 		public ColumnInfo[] GetColumns(String catalog, String schema, String table)
@@ -377,7 +377,7 @@ namespace SshTransport
 			buffer.Append("FROM INFORMATION_SCHEMA.COLUMNS c  ")  ;
 			buffer.Append("WHERE ");  
 			buffer.Append("c.TABLE_NAME = '").Append(EscapeLiteral(table)).Append("' ");  
-	  		if (!SecurityHelpers.mg(schemaName))
+	  		if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append("AND c.TABLE_SCHEMA = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -422,7 +422,7 @@ namespace SshTransport
 					// DATA_TYPE is upper-cased before lookup. The lookup also sets binaryFlag[0],
 					// which is read below for the string and blob types.
 					columnTypeName = ((String)dr.GetValue(IntTypeIndex, SqlValueType.STRING)).ToUpper();
-					int mySqlDataTypeID = PacketParser.V(columnTypeName, binaryFlag);
+					int mySqlDataTypeID = PacketParser.GetTypeCode(columnTypeName, binaryFlag);
 					String tempDataType = ((String)dr.GetValue(TextTypeIndex, SqlValueType.STRING)).ToUpper();
 					String sDataType = (columnTypeName);
 					// Signedness comes from the full COLUMN_TYPE text, for example "int(11)
@@ -433,8 +433,8 @@ namespace SshTransport
 						unsigned = true;
 					sDataType = sDataType.ToLower();
 					columnName = (String)dr.GetValue(ColumnIndex, SqlValueType.STRING);
-					bool nullable = SecurityHelpers.np("YES", (String)dr.GetValue(NullableIndex, SqlValueType.STRING));  
-					primaryKey = SecurityHelpers.np("PRI", (String)dr.GetValue(PrimaryKeyIndex, SqlValueType.STRING));    
+					bool nullable = SecurityHelpers.MatchesWildcard("YES", (String)dr.GetValue(NullableIndex, SqlValueType.STRING));  
+					primaryKey = SecurityHelpers.MatchesWildcard("PRI", (String)dr.GetValue(PrimaryKeyIndex, SqlValueType.STRING));    
 					String tableName = (String)dr.GetValue(TableIndex, SqlValueType.STRING);  
 					String catalogValue = (String)dr.GetValue(CatalogIndex, SqlValueType.STRING);
 					String catalogName;
@@ -459,7 +459,7 @@ namespace SshTransport
 					  // example, a signed tiny value reports 4 instead of 3.
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 2:  
@@ -467,7 +467,7 @@ namespace SshTransport
 					  dataPrecision = 5;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 9:  
@@ -475,7 +475,7 @@ namespace SshTransport
 					  dataPrecision = 7;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 3:  
@@ -483,12 +483,12 @@ namespace SshTransport
 					  dataPrecision = 10;  
 					  if(!unsigned)  
 					    dataPrecision = 11;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 16:  
 					  bufferLength = 12;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 8:  
@@ -496,24 +496,24 @@ namespace SshTransport
 					  dataPrecision = 19;  
 					  if(!unsigned)  
 					    dataPrecision++;  
-					   columnSize = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					   columnSize = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
 					   decimalDigits = 0;  
 					break;  
 			      case 4:  
 					  bufferLength = 15;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 5:  
 					  bufferLength = 8;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 0: //decimal-type
 			      case 246: //decimal-type
 					  bufferLength = 7;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
-					  decimalDigits = SecurityHelpers.nQ((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(PrecisionIndex, SqlValueType.STRING), -1);  
+					  decimalDigits = SecurityHelpers.ParseInt((String)dr.GetValue(ScaleIndex, SqlValueType.STRING), -1);  
 					break;  
 			      case 10:  
 			      case 14:  
@@ -542,18 +542,18 @@ namespace SshTransport
 			      case 254: 
 					  // Binary variants use buffer length 1; character variants use 16.
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 15: // VARCHAR
 			      case 253:  
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 249:  
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  decimalDigits = -1;  
 					break;  
 			      case 250:  
@@ -562,7 +562,7 @@ namespace SshTransport
 					  bufferLength = binaryFlag[0] ? 1 : 16;  
 					  try 
 					  {  
-					       columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
+					       columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1);  
 					  } 
 					  catch (Exception) 
 					  {  
@@ -579,7 +579,7 @@ namespace SshTransport
 			      case 247:  
 			      case 248:  
 					  bufferLength = 16;  
-					  columnSize = dataPrecision = SecurityHelpers.nQ((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1); ;  
+					  columnSize = dataPrecision = SecurityHelpers.ParseInt((String)dr.GetValue(LenIndex, SqlValueType.STRING), -1); ;  
 					  decimalDigits = -1;  
 					break;  
 			      case 255:  
@@ -599,7 +599,7 @@ namespace SshTransport
 			    String extra = (String)dr.GetValue(AttributeIndex, SqlValueType.STRING);  
 			    // EXTRA is split on commas, and any part equal to AUTO_INCREMENT marks the column
 			    // as auto-increment.
-			    String[] parts = SecurityHelpers.nz(extra, ",");  
+			    String[] parts = SecurityHelpers.SplitTrimmed(extra, ",");  
 			    if(parts != null)  
 			    {  
 			      String[] values = parts;  
@@ -607,7 +607,7 @@ namespace SshTransport
 			      while (index < values.Length)  
 			      {  
 			        String p = values[index];  
-			        if(SecurityHelpers.np("AUTO_INCREMENT", p))  
+			        if(SecurityHelpers.MatchesWildcard("AUTO_INCREMENT", p))  
 			        {  
 			          autoInc = true;  
 			          break; 
@@ -645,7 +645,7 @@ namespace SshTransport
 			    }  
 				return columnInfo.T(typeof(ColumnInfo));
 			}
-	        catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+	        catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 			finally
 			{
 				if (dr != null) {dr.Close();}
@@ -668,7 +668,7 @@ namespace SshTransport
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("SELECT `TABLE_SCHEMA` AS `TABLE_CAT`, NULL AS `TABLE_SCHEM`, `TABLE_NAME`, `NON_UNIQUE`, NULL AS `INDEX_QUALIFIER`, `INDEX_NAME`, 3 AS `TYPE`, `SEQ_IN_INDEX` AS `ORDINAL_POSITION`, `COLUMN_NAME`, `COLLATION` AS `ASC_OR_DESC`, `CARDINALITY`, 0 AS `PAGES`, NULL AS `FILTER_CONDITION` FROM `INFORMATION_SCHEMA`.`STATISTICS` ");
 			buffer.Append("WHERE ").Append("`TABLE_NAME` = '").Append(EscapeLiteral(table)).Append("' ");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append("AND `TABLE_SCHEMA` = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -716,7 +716,7 @@ namespace SshTransport
 					nonUnique = true;
 					// A NON_UNIQUE of 0, or a value that cannot be read, marks the index as
 					// unique.
-					if (SecurityHelpers.nQ((String)dr.GetValue(NonUniqueIndex, SqlValueType.STRING), 0) == 0)
+					if (SecurityHelpers.ParseInt((String)dr.GetValue(NonUniqueIndex, SqlValueType.STRING), 0) == 0)
 					{
 						nonUnique = false;
 					}
@@ -724,16 +724,16 @@ namespace SshTransport
 					indexName = (String)dr.GetValue(IndexNameIndex, SqlValueType.STRING);
 					Boolean primary = false;
 					// MySQL names the primary key index PRIMARY.
-					if (SecurityHelpers.np(indexName, "PRIMARY"))
+					if (SecurityHelpers.MatchesWildcard(indexName, "PRIMARY"))
 					{
 						primary = true;
 					}
-					type = SecurityHelpers.nQ((String)dr.GetValue(TypeIndex, SqlValueType.STRING), 3);
-					ordinalPosition = SecurityHelpers.nQ((String)dr.GetValue(OrdinalPositionIndex, SqlValueType.STRING), 0);
+					type = SecurityHelpers.ParseInt((String)dr.GetValue(TypeIndex, SqlValueType.STRING), 3);
+					ordinalPosition = SecurityHelpers.ParseInt((String)dr.GetValue(OrdinalPositionIndex, SqlValueType.STRING), 0);
 					columnName = (String)dr.GetValue(ColumnNameIndex, SqlValueType.STRING);
 					ascOrDesc = (String)dr.GetValue(ASCOrDESCIndex, SqlValueType.STRING);
-					cardinality = SecurityHelpers.nQ((String)dr.GetValue(CardinalityIndex, SqlValueType.STRING), 0);
-					pages = SecurityHelpers.nQ((String)dr.GetValue(PagesIndex, SqlValueType.STRING), 0);
+					cardinality = SecurityHelpers.ParseInt((String)dr.GetValue(CardinalityIndex, SqlValueType.STRING), 0);
+					pages = SecurityHelpers.ParseInt((String)dr.GetValue(PagesIndex, SqlValueType.STRING), 0);
 					filterCondition = (String)dr.GetValue(FilterConditionIndex, SqlValueType.STRING);
 					iInfo = new IndexInfo(catalogN,
 					                      schemaN,
@@ -749,7 +749,7 @@ namespace SshTransport
 					indexInfo.Add(iInfo);					
 				}
 			}
-			catch(SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.T(e)); }
+			catch(SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e)); }
 			finally
 			{
 				if (dr != null) {dr.Close();}
@@ -776,7 +776,7 @@ namespace SshTransport
 
 			StringBuilder buffer = new StringBuilder();
 			buffer.Append("SELECT routine_name as name, routine_schema as `schema`, routine_type as type, routine_catalog as catalog FROM INFORMATION_SCHEMA.Routines WHERE ROUTINE_TYPE='PROCEDURE'");
-			if (!SecurityHelpers.mg(schemaName))
+			if (!SecurityHelpers.IsNullOrEmpty(schemaName))
 			{
 				buffer.Append(" AND routine_schema = '").Append(EscapeLiteral(schemaName)).Append("' ");
 			}
@@ -819,7 +819,7 @@ namespace SshTransport
 
 				return spInfo.T(typeof(SpInfo));
 			}				
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		public SpParameterInfo[] GetProcedureParameters(String catalog, String schema, String procedure)
@@ -888,7 +888,7 @@ namespace SshTransport
 								break;
 						}
 
-						Int32 mySqlFieldType = PacketParser.D(info.GetDataType());
+						Int32 mySqlFieldType = PacketParser.GetDataTypeOfTypeCode(info.GetDataType());
 						String tName = info.GetTypeName();
 						String tTypeFor = info.GetCharacterSet();
 						String tPrecision = info.GetCollation();
@@ -916,7 +916,7 @@ namespace SshTransport
 
 				return paramInfo.T(typeof(SpParameterInfo));
 			}
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 
@@ -943,7 +943,7 @@ namespace SshTransport
 					QueryContext ms = new QueryContext(sql, 1, this.connection);
 					resultSet = ms.y();
 				}
-				catch (SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.T(e)); }
+				catch (SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e)); }
 			}
 
 			return resultSet;
@@ -1012,7 +1012,7 @@ namespace SshTransport
 					builder.SetLimitOrTop(new SqlValueExpression(SqlValueType.NUMBER, "1"), null);
 					sql = builder.Build();
 				}
-				else if (SecurityHelpers.nU(this.dataConnection.GetConnectionProperty("QueryPassthrough"), false))
+				else if (SecurityHelpers.ParseBool(this.dataConnection.GetConnectionProperty("QueryPassthrough"), false))
 				{
 						sql = query.GetQuery().GetOriginal();
 				}
@@ -1105,7 +1105,7 @@ namespace SshTransport
 					return ms.c();
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		/// <summary> 
@@ -1148,7 +1148,7 @@ namespace SshTransport
 				// field is cleared so Connect can be called again.
 				if (this.connection != null) {this.connection.Close();}
 				this.connection = null;
-				throw new SerializationException("DataContext", CryptoWrapException.T(e));
+				throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));
 			}
 		}
 
@@ -1200,7 +1200,7 @@ namespace SshTransport
 			ResponseReader record = (this.batchEntries.U() > 0) ? this.batchEntries.Jh(this.batchEntries.U() - 1) : null;
 			SqlParser lastParser = (record == null) ? null : record.A();
 
-			if (lastParser == null || !SecurityHelpers.np(lastParser.GetOriginal(), parser.GetOriginal()))
+			if (lastParser == null || !SecurityHelpers.MatchesWildcard(lastParser.GetOriginal(), parser.GetOriginal()))
 			{
 				SqlBuilder builder = SqlBuilder.CreateBuilder("MySQL");
 				RebuildOptions options = RebuildOptions.MySQL.Clone();
@@ -1259,7 +1259,7 @@ namespace SshTransport
 					statement.O(batch);
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 
 			int idx = 0;
 			// The result is flattened in entry order. For example, entries holding 2 and 3 sets
@@ -1380,7 +1380,7 @@ namespace SshTransport
 		
 				return CatalogInfo.Build(catalogNames.T(typeof(String)));
 			} 
-			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.T(e));}
+			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
 
 		/// <summary>
@@ -1389,15 +1389,15 @@ namespace SshTransport
 		private IResultSet ExecutePreparedStatement(Int32 fieldCount, QueryParameterCollection parameters, SqlTable table, ColumnInfo[] columns)
 		{
 			CharsetMap c = this.connection.GetSession();
-			MySqlMessenger clientPacket = c.GetConnectionSettings();
+			MySqlMessenger clientPacket = c.GetMessenger();
 
 			BinaryWriterBase packet = new MemoryBinaryWriter();
 
 			try 
 			{
-				PacketParser.w(packet, fieldCount, parameters, c.GetResultEncoding());
+				PacketParser.WriteExecute(packet, fieldCount, parameters, c.GetResultEncoding());
 				
-				byte[] packetData = PacketParser.X(packet.ToArray(), 0);
+				byte[] packetData = PacketParser.FramePacket(packet.ToArray(), 0);
 				ResponsePackets preparedStmtPacket = clientPacket.SendRequest(packetData, true);
 	
 				if (preparedStmtPacket == null)
@@ -1406,12 +1406,12 @@ namespace SshTransport
 				}
 	
 				byte[] data = preparedStmtPacket.ReadNext(true);
-				Int32 type = PacketParser.f(data);
+				Int32 type = PacketParser.GetFieldCount(data);
 				// Type 0 is treated as an OK packet and type 255 as an error packet. Any other
 				// first byte falls through and the method returns null.
 				if (type == 0)
 				{
-					OkPacket sqlOkPacket = PacketParser.U(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
+					OkPacket sqlOkPacket = PacketParser.ReadOkPacket(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 	
 					// Only a positive insert id produces a result with columns and the id; a zero
 					// id yields just the affected-row count.
@@ -1431,12 +1431,12 @@ namespace SshTransport
 				}
 				else if (type == 255)
 				{
-					ColumnDefinition sqlErrPacket = PacketParser.T(new ByteArrayReader(data), c.GetClientCharsetId(), c.GetClientEncoding());
+					ErrorPacket sqlErrPacket = PacketParser.ReadErrorPacket(new ByteArrayReader(data), c.GetServerCapabilities(), c.GetClientEncoding());
 					// Error code 1053 is raised as a ServerException; every other error becomes a
 					// SerializationException with the full display text.
-					if (sqlErrPacket.GetColumnType() == 1053)
+					if (sqlErrPacket.GetErrorCode() == 1053)
 					{
-						throw new ServerException("Statement", sqlErrPacket.GetColumnName());
+						throw new ServerException("Statement", sqlErrPacket.GetMessage());
 					}
 					else
 					{
@@ -1444,7 +1444,7 @@ namespace SshTransport
 					}
 				}
 			} 
-			catch(SerializationException e) {throw new SerializationException("Statement", SecurityHelpers.RK(e));}
+			catch(SerializationException e) {throw new SerializationException("Statement", SecurityHelpers.GetMessage(e));}
 
 			return null;
 		}
@@ -1557,11 +1557,11 @@ namespace SshTransport
 							// Only BOOLEAN and DATETIME procedure parameters get special handling;
 							// every other type is sent as its string form with an undefined field
 							// type.
-							if (PathHelpers.E(dataType, "BOOLEAN"))
+							if (PathHelpers.EqualsIgnoreCase(dataType, "BOOLEAN"))
 							{
 								fieldType = FieldType.BIT;
 							}
-							else if (PathHelpers.E(dataType, "DATETIME"))
+							else if (PathHelpers.EqualsIgnoreCase(dataType, "DATETIME"))
 							{
 								// DATETIME values are normalised to "yyyy-MM-dd HH:mm:ss", for
 								// example "2020-01-02 03:04:05".
@@ -1587,25 +1587,25 @@ namespace SshTransport
 			String hostName = dataConnection.GetConnectionProperty("server");
 
 			// The host is taken from "server", then "host", then falls back to 127.0.0.1.
-			if (SecurityHelpers.mg(hostName))
+			if (SecurityHelpers.IsNullOrEmpty(hostName))
 			{
 				hostName = dataConnection.GetConnectionProperty("host");
 			}
 
-			if (SecurityHelpers.mg(hostName))
+			if (SecurityHelpers.IsNullOrEmpty(hostName))
 			{
 				hostName = "127.0.0.1";
 			}
 
 			// The port defaults to 3306 and the SSH port to 22 when the property is missing or not
 			// numeric.
-			int port = SecurityHelpers.nQ(dataConnection.GetConnectionProperty("port"), 3306);
+			int port = SecurityHelpers.ParseInt(dataConnection.GetConnectionProperty("port"), 3306);
 			String schemaName = dataConnection.GetConnectionProperty("database");
 			String userName = dataConnection.GetConnectionProperty("user");
 			String password = dataConnection.GetConnectionProperty("password");
-			Boolean useSSH = SecurityHelpers.nU(dataConnection.GetConnectionProperty("UseSSH"), false);
+			Boolean useSSH = SecurityHelpers.ParseBool(dataConnection.GetConnectionProperty("UseSSH"), false);
 			String sshHostName = dataConnection.GetConnectionProperty("SSHServer");
-			Int32 sshPort = SecurityHelpers.nQ(dataConnection.GetConnectionProperty("SSHPort"), 22);
+			Int32 sshPort = SecurityHelpers.ParseInt(dataConnection.GetConnectionProperty("SSHPort"), 22);
 			String sshUserName = dataConnection.GetConnectionProperty("SSHUser");
 			String sshPassword = dataConnection.GetConnectionProperty("SSHPassword");
 			String sshFingerPrint = dataConnection.GetConnectionProperty("SSHServerFingerPrint");
@@ -1709,7 +1709,7 @@ namespace SshTransport
 			// {0} and {1} are replaced by quoted escaped literals, or the word NULL, which makes
 			// the matching filter always true.
 			String schemaName = ProtocolHelper.IsEnabled ? schema : catalog;
-			QueryContext statement = new QueryContext(SecurityHelpers.iK(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
+			QueryContext statement = new QueryContext(SecurityHelpers.FormatTemplate(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
 			MySqlResultSet resultSet = statement.c();
 					
 			while (resultSet.Next())

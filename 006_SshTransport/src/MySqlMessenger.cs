@@ -23,12 +23,12 @@ namespace SshTransport
 		public MySqlMessenger(string host, int port)
 		{
 			this.socket = new SocketFacade(host, port);
-			this.socket.GetStringOption("ReduceMemoryAllocation=true");
+			this.socket.Config("ReduceMemoryAllocation=true");
 			this.socket.SetDataSink(this);
 			this.receiver = new PacketReceiver();
 			this.currentResponse = null;
 			this.pattern = "*";
-			this.socket.GetStringOption("SSLEnabledProtocols=192");
+			this.socket.Config("SSLEnabledProtocols=192");
 		}
 
 		public PacketReceiver GetReceiver()
@@ -41,7 +41,7 @@ namespace SshTransport
 			this.receiver.ReturnBuffer(packet);
 		}
 
-		public void SetKeepAlive(bool value)
+		public void SetUseSsh(bool value)
 		{
 			this.tunnelEnabled = value;
 			this.socket.SwitchToSsh(value);
@@ -53,39 +53,39 @@ namespace SshTransport
 			this.socket.SetListener(listener);
 		}
 
-		public void SetClientOption(string value)
+		public void SetSshHost(string value)
 		{
-			this.socket.SetAuthValue(value);
+			this.socket.SetSshHost(value);
 		}
 
-		public void SetIntegerOption(int value)
+		public void SetSshPort(int value)
 		{
-			this.socket.SetIntOption(value);
+			this.socket.SetSshPort(value);
 		}
 
-		public void SetNamedOption(string value)
+		public void SetSshUser(string value)
 		{
-			this.socket.SetStringOption(value);
+			this.socket.SetSshUser(value);
 		}
 
-		public void SetTextOption(string value)
+		public void SetSshPassword(string value)
 		{
-			this.socket.SetHostName(value);
+			this.socket.SetSshPassword(value);
 		}
 
-		public void SetSessionOption(string value)
+		public void SetSshFingerprint(string value)
 		{
-			this.socket.SetUserName(value);
+			this.socket.SetSshFingerprint(value);
 		}
 
-		public void ConnectTo(int port, string host, string user, string credential)
+		public void SetSshClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureSshForward(port, host, user, credential);
+			this.socket.SetSshClientCert(storeType, store, password, subject);
 		}
 
-		public void SetLocale(string value)
+		public void SetSslServerCert(string value)
 		{
-			this.socket.LoadCertificate(value);
+			this.socket.SetSslServerCert(value);
 		}
 
 		public void SetTracer(SqlLogger logger)
@@ -124,9 +124,9 @@ namespace SshTransport
 
 		public ResponsePackets ReadResponse()
 		{
-			// The deadline is the current time plus GetCount multiplied by 1000; the timeout fires
-			// only when GetCount is positive, so zero waits without limit.
-			long num = ArrayUtil.U() + 1000 * this.socket.GetCount();
+			// The deadline is the current time plus GetTimeout multiplied by 1000; the timeout fires
+			// only when GetTimeout is positive, so zero waits without limit.
+			long num = ArrayUtil.NowMillis() + 1000 * this.socket.GetTimeout();
 			bool flag;
 			while (!this.receiver.HasPendingPackets())
 			{
@@ -134,8 +134,8 @@ namespace SshTransport
 				{
 					throw LocalizedMessages.CreateException("Receiving", "The received data could not be parsed.", new object[0]);
 				}
-				long num2 = ArrayUtil.U();
-				if (num2 > num && this.socket.GetCount() > 0)
+				long num2 = ArrayUtil.NowMillis();
+				if (num2 > num && this.socket.GetTimeout() > 0)
 				{
 					// The socket is flushed before the timeout is thrown so no stale reply is read
 					// by the next request.
@@ -220,22 +220,22 @@ namespace SshTransport
 			return this.currentResponse;
 		}
 
-		public string GetConnectionProperty(string name)
+		public string Config(string name)
 		{
-			return this.socket.GetStringOption(name);
+			return this.socket.Config(name);
 		}
 
-		public void SetNamedSetting(string value)
+		public void SetConnectionName(string value)
 		{
-			this.socket.SetLogPrefix(value);
+			this.socket.SetConnectionName(value);
 		}
 
-		public void SetSettingText(string value)
+		public void SetHost(string value)
 		{
 			this.socket.SetTarget(value);
 		}
 
-		public void SetIntSetting(int value)
+		public void SetPort(int value)
 		{
 			this.socket.SetPort(value);
 		}
@@ -246,47 +246,47 @@ namespace SshTransport
 			this.receiver.SetTimeout(value);
 		}
 
-		public void SetServerVersion(string value)
+		public void SetSslStartMode(string value)
 		{
-			this.socket.SetConfigValue(value);
+			this.socket.SetSslStartMode(value);
 		}
 
-		public void SetSslMode(string value)
+		public void SetFirewallHost(string value)
 		{
-			this.socket.SetStringSetting(value);
+			this.socket.SetFirewallHost(value);
 		}
 
-		public void SetBufferSize(int value)
+		public void SetFirewallPort(int value)
 		{
-			this.socket.SetIntSetting(value);
+			this.socket.SetFirewallPort(value);
 		}
 
-		public void SetCharset(string value)
+		public void SetFirewallUser(string value)
 		{
-			this.socket.SetKeyValue(value);
+			this.socket.SetFirewallUser(value);
 		}
 
-		public void SetSqlMode(string value)
+		public void SetFirewallPassword(string value)
 		{
-			this.socket.SetCommand(value);
+			this.socket.SetFirewallPassword(value);
 		}
 
-		public void SetMaxPacket(int value)
+		public void SetFirewallType(int value)
 		{
-			this.socket.SetIntValue(value);
+			this.socket.SetFirewallType(value);
 		}
 
-		public void Authenticate(int port, string host, string user, string credential)
+		public void SetSslClientCert(int storeType, string store, string password, string subject)
 		{
-			this.socket.ConfigureForward(port, host, user, credential);
+			this.socket.SetSslClientCert(storeType, store, password, subject);
 		}
 
-		public void SetAutoCommit(bool value)
+		public void SetConnected(bool value)
 		{
 			bool flag = value;
 			if (flag)
 			{
-				this.socket.SetEnabledFlag(value);
+				this.socket.SetConnected(value);
 				flag = this.tunnelEnabled;
 				if (flag)
 				{
@@ -300,18 +300,18 @@ namespace SshTransport
 				{
 					this.socket.Flush();
 				}
-				this.socket.SetEnabledFlag(value);
+				this.socket.SetConnected(value);
 			}
 		}
 
-		public void CloseConnection()
+		public void StartSsl()
 		{
-			this.socket.Close();
+			this.socket.StartSsl();
 		}
 
 		public int GetSendTimeout()
 		{
-			return this.socket.GetCount();
+			return this.socket.GetTimeout();
 		}
 
 		public void WriteBytes(byte[] data)
@@ -321,7 +321,7 @@ namespace SshTransport
 
 		public int GetSentLength()
 		{
-			return this.socket.GetStatus();
+			return this.socket.GetSentLength();
 		}
 
 		/// <summary>

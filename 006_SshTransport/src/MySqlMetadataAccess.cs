@@ -149,77 +149,77 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	public override ColumnInfo[] GetColumns(string catalog, string schema, string tableName)
 	{
 		ColumnInfoSet columns;
-		bool matches = SecurityHelpers.np("sys_catalogs", tableName);
+		bool matches = SecurityHelpers.MatchesWildcard("sys_catalogs", tableName);
 		if (matches)
 		{
 			columns = this.GetCatalogsMetadata();
 		}
 		else
 		{
-			matches = SecurityHelpers.np("sys_schemas", tableName);
+			matches = SecurityHelpers.MatchesWildcard("sys_schemas", tableName);
 			if (matches)
 			{
 				columns = this.GetSchemasMetadata();
 			}
 			else
 			{
-				matches = SecurityHelpers.np("sys_tables", tableName);
+				matches = SecurityHelpers.MatchesWildcard("sys_tables", tableName);
 				if (matches)
 				{
 					columns = this.GetTablesMetadata();
 				}
 				else
 				{
-					matches = SecurityHelpers.np("sys_views", tableName);
+					matches = SecurityHelpers.MatchesWildcard("sys_views", tableName);
 					if (matches)
 					{
 						columns = this.GetViewsMetadata();
 					}
 					else
 					{
-						matches = SecurityHelpers.np("sys_tablesviews", tableName);
+						matches = SecurityHelpers.MatchesWildcard("sys_tablesviews", tableName);
 						if (matches)
 						{
 							columns = this.GetTablesViewsMetadata();
 						}
 						else
 						{
-							matches = SecurityHelpers.np("sys_tablecolumns", tableName);
+							matches = SecurityHelpers.MatchesWildcard("sys_tablecolumns", tableName);
 							if (matches)
 							{
 								columns = this.GetTableColumnsMetadata();
 							}
 							else
 							{
-								matches = SecurityHelpers.np("sys_viewcolumns", tableName);
+								matches = SecurityHelpers.MatchesWildcard("sys_viewcolumns", tableName);
 								if (matches)
 								{
 									columns = this.GetViewColumnsMetadata();
 								}
 								else
 								{
-									matches = SecurityHelpers.np("sys_procedures", tableName);
+									matches = SecurityHelpers.MatchesWildcard("sys_procedures", tableName);
 									if (matches)
 									{
 										columns = this.GetProceduresMetadata();
 									}
 									else
 									{
-										matches = SecurityHelpers.np("sys_procedureparameters", tableName);
+										matches = SecurityHelpers.MatchesWildcard("sys_procedureparameters", tableName);
 										if (matches)
 										{
 											columns = this.GetProcedureParametersMetadata();
 										}
 										else
 										{
-											matches = SecurityHelpers.np("sys_keycolumns", tableName);
+											matches = SecurityHelpers.MatchesWildcard("sys_keycolumns", tableName);
 											if (matches)
 											{
 												columns = this.GetKeyColumnsMetadata();
 											}
 											else
 											{
-												matches = SecurityHelpers.np("sys_foreignkeys", tableName);
+												matches = SecurityHelpers.MatchesWildcard("sys_foreignkeys", tableName);
 												if (matches)
 												{
 													columns = this.GetForeignKeysMetadata();
@@ -228,56 +228,56 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 												{
 													// Both spellings of the connection properties table
 													// share one definition.
-													matches = SecurityHelpers.np("sys_connection_props", tableName) || SecurityHelpers.np("sys_connection_properties", tableName);
+													matches = SecurityHelpers.MatchesWildcard("sys_connection_props", tableName) || SecurityHelpers.MatchesWildcard("sys_connection_properties", tableName);
 													if (matches)
 													{
 														columns = this.GetConnectionPropsMetadata();
 													}
 													else
 													{
-														matches = SecurityHelpers.np("sys_sqlinfo", tableName);
+														matches = SecurityHelpers.MatchesWildcard("sys_sqlinfo", tableName);
 														if (matches)
 														{
 															columns = this.GetSqlInfoMetadata();
 														}
 														else
 														{
-															matches = SecurityHelpers.np("sys_querystats", tableName);
+															matches = SecurityHelpers.MatchesWildcard("sys_querystats", tableName);
 															if (matches)
 															{
 																columns = this.GetQueryStatsMetadata();
 															}
 															else
 															{
-																matches = SecurityHelpers.np("sys_syncstatus", tableName);
+																matches = SecurityHelpers.MatchesWildcard("sys_syncstatus", tableName);
 																if (matches)
 																{
 																	columns = this.GetSyncStatusMetadata();
 																}
 																else
 																{
-																	matches = SecurityHelpers.np("sys_identity", tableName);
+																	matches = SecurityHelpers.MatchesWildcard("sys_identity", tableName);
 																	if (matches)
 																	{
 																		columns = this.GetIdentityMetadata();
 																	}
 																	else
 																	{
-																		matches = SecurityHelpers.np("sys_indexes", tableName);
+																		matches = SecurityHelpers.MatchesWildcard("sys_indexes", tableName);
 																		if (matches)
 																		{
 																			columns = this.GetIndexesMetadata();
 																		}
 																		else
 																		{
-																			matches = SecurityHelpers.np("sys_options", tableName);
+																			matches = SecurityHelpers.MatchesWildcard("sys_options", tableName);
 																			if (matches)
 																			{
 																				columns = this.GetOptionsMetadata();
 																			}
 																			else
 																			{
-																				matches = SecurityHelpers.np("sys_information", tableName);
+																				matches = SecurityHelpers.MatchesWildcard("sys_information", tableName);
 																				if (matches)
 																				{
 																					columns = this.GetInformationMetadata();
@@ -332,11 +332,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		MultiValueMap<string, ColumnInfoSet> tableColumns = new MultiValueMap<string, ColumnInfoSet>();
 		// Criteria translation and column checks only run when the statement names a table. An
 		// unknown system table name throws from GetColumns here.
-		check = table != null && !SecurityHelpers.mg(table.GetName());
+		check = table != null && !SecurityHelpers.IsNullOrEmpty(table.GetName());
 		if (check)
 		{
 			ColumnInfo[] columns = GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-			check = !SecurityHelpers.mg(statement.GetTableName());
+			check = !SecurityHelpers.IsNullOrEmpty(statement.GetTableName());
 			if (check)
 			{
 				// Column sets are keyed by the lower-cased table name.
@@ -353,7 +353,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		IResultSet result;
 		if (!check)
 		{
-			result = new ResultSetWrapper(new ParameterCollection<ColumnMeta>(), (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
+			result = new ResultSetWrapper(new ParameterCollection<MetadataRow>(), (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 		}
 		else
 		{
@@ -361,7 +361,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			string tableName = null;
 			string schemaName = null;
 			bool includePseudoColumns = false;
-			includePseudoColumns = SecurityHelpers.nU(this.GetCriteriaValue(statement, "IsPseudoColumn", parameters), false);
+			includePseudoColumns = SecurityHelpers.ParseBool(this.GetCriteriaValue(statement, "IsPseudoColumn", parameters), false);
 			string catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
 			// Name criteria are first read as patterns. The pattern is kept in a field so the
 			// fetch methods can filter their rows by it afterwards, while a plain name derived
@@ -378,7 +378,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				schemaName = SecurityHelpers.ig(this.schemaNamePattern, buffer) ? null : buffer.ToString();
+				schemaName = SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, buffer) ? null : buffer.ToString();
 			}
 			
 			check = this.tableNamePattern == null;
@@ -388,7 +388,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				tableName = SecurityHelpers.ig(this.tableNamePattern, buffer) ? null : buffer.ToString();
+				tableName = SecurityHelpers.HasLikeWildcard(this.tableNamePattern, buffer) ? null : buffer.ToString();
 			}
 			
 			check = this.columnNamePattern == null;
@@ -398,34 +398,34 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				columnName = SecurityHelpers.ig(this.columnNamePattern, buffer) ? null : buffer.ToString();
+				columnName = SecurityHelpers.HasLikeWildcard(this.columnNamePattern, buffer) ? null : buffer.ToString();
 			}
 			// As for the tables: a LIKE value is a pattern, an equal one the name itself ('_' and all).
 			this.procedureNamePattern = this.GetCriteriaValue(statement, "ProcedureName", parameters, true);
-			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.ig(this.procedureNamePattern, buffer) ? null : buffer.ToString();
+			string procedureName = this.procedureNamePattern == null ? this.GetCriteriaValue(statement, "ProcedureName", parameters) : SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, buffer) ? null : buffer.ToString();
 			
 			object criteriaValue = statement.GetCriteria() == null ? null : statement.GetCriteria().Evaluate();
-			ParameterCollection<ColumnMeta> rows = null;
+			ParameterCollection<MetadataRow> rows = null;
 			// A WHERE clause that evaluates to false or null fetches nothing, and the result is
 			// empty. A query with no WHERE clause always fetches.
 			check = statement.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals((object)false));
 			if (!check)
 			{
-				check = SecurityHelpers.np("sys_catalogs", statement.GetTableName());
+				check = SecurityHelpers.MatchesWildcard("sys_catalogs", statement.GetTableName());
 				if (check)
 				{
 					rows = this.GetCatalogs(customCatalogs);
 				}
 				else
 				{
-					check = SecurityHelpers.np("sys_schemas", statement.GetTableName());
+					check = SecurityHelpers.MatchesWildcard("sys_schemas", statement.GetTableName());
 					if (check)
 					{
 						rows = this.GetSchemas(catalogName);
 					}
 					else
 					{
-						check = SecurityHelpers.np("sys_tables", statement.GetTableName());
+						check = SecurityHelpers.MatchesWildcard("sys_tables", statement.GetTableName());
 						if (check)
 						{
 							string[] tableTypes = this.GetCriteriaValues(statement, "TableType", parameters);
@@ -433,50 +433,50 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						}
 						else
 						{
-							check = SecurityHelpers.np("sys_views", statement.GetTableName());
+							check = SecurityHelpers.MatchesWildcard("sys_views", statement.GetTableName());
 							if (check)
 							{
 								rows = this.GetViews(catalogName, schemaName, tableName, customViews);
 							}
 							else
 							{
-								check = SecurityHelpers.np("sys_tablesviews", statement.GetTableName());
+								check = SecurityHelpers.MatchesWildcard("sys_tablesviews", statement.GetTableName());
 								if (check)
 								{
 									rows = this.GetTablesAndViews(catalogName, schemaName, tableName);
 								}
 								else
 								{
-									check = SecurityHelpers.np("sys_tablecolumns", statement.GetTableName());
+									check = SecurityHelpers.MatchesWildcard("sys_tablecolumns", statement.GetTableName());
 									if (check)
 									{
 										string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-										bool keyOnly = SecurityHelpers.nU(isKey, false);
+										bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 										// keyType 3 keeps only key columns and marks them IsKey.
 										// keyType 1 returns all columns.
 										rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, keyOnly ? 3 : 1, includePseudoColumns, customTableColumns);
 									}
 									else
 									{
-										check = SecurityHelpers.np("sys_viewcolumns", statement.GetTableName());
+										check = SecurityHelpers.MatchesWildcard("sys_viewcolumns", statement.GetTableName());
 										if (check)
 										{
 											string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-											bool keyOnly = SecurityHelpers.nU(isKey, false);
-											rows = new ParameterCollection<ColumnMeta>();
+											bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
+											rows = new ParameterCollection<MetadataRow>();
 											// The columns of the views of the name or pattern (none: of every view), not of the tables.
 											foreach (TableInfo view in connection.r(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
 										}
 										else
 										{
-											check = SecurityHelpers.np("sys_indexes", statement.GetTableName());
+											check = SecurityHelpers.MatchesWildcard("sys_indexes", statement.GetTableName());
 											if (check)
 											{
 												rows = this.GetIndexes(catalogName, schemaName, tableName);
 											}
 											else
 											{
-												check = SecurityHelpers.np("sys_procedures", statement.GetTableName());
+												check = SecurityHelpers.MatchesWildcard("sys_procedures", statement.GetTableName());
 												if (check)
 												{
 													// Procedures re-read catalog and schema without
@@ -489,7 +489,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 												}
 												else
 												{
-													check = SecurityHelpers.np("sys_procedureparameters", statement.GetTableName());
+													check = SecurityHelpers.MatchesWildcard("sys_procedureparameters", statement.GetTableName());
 													if (check)
 													{
 														catalogName = this.GetCriteriaValue(statement, "CatalogName", parameters);
@@ -499,11 +499,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 													}
 													else
 													{
-														check = SecurityHelpers.np("sys_keycolumns", statement.GetTableName());
+														check = SecurityHelpers.MatchesWildcard("sys_keycolumns", statement.GetTableName());
 														if (check)
 														{
 															string isForeignKey = this.GetCriteriaValue(statement, "IsForeignKey", parameters);
-															bool foreignKeyOnly = SecurityHelpers.nU(isForeignKey, false);
+															bool foreignKeyOnly = SecurityHelpers.ParseBool(isForeignKey, false);
 															// Key type codes: 2 means primary and foreign keys,
 															// 3 primary only, 4 foreign only. IsForeignKey is
 															// checked first and wins over IsKey.
@@ -516,7 +516,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 															else
 															{
 																string isKey = this.GetCriteriaValue(statement, "IsKey", parameters);
-																bool keyOnly = SecurityHelpers.nU(isKey, false);
+																bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 																check = keyOnly;
 																if (check)
 																{
@@ -528,7 +528,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 														}
 														else
 														{
-															check = SecurityHelpers.np("sys_foreignkeys", statement.GetTableName());
+															check = SecurityHelpers.MatchesWildcard("sys_foreignkeys", statement.GetTableName());
 															if (check)
 															{
 																// 5 selects imported foreign keys. ForeignKeyType =
@@ -536,7 +536,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																// keys. Any other value keeps the imports.
 																int keyType = 5;
 																string foreignKeyType = this.GetCriteriaValue(statement, "ForeignKeyType", parameters);
-																check = SecurityHelpers.np("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																check = SecurityHelpers.MatchesWildcard("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
 																if (check)
 																{
 																	keyType = 6;
@@ -545,25 +545,25 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 															}
 															else
 															{
-																check = SecurityHelpers.np("sys_connection_props", statement.GetTableName()) || SecurityHelpers.np("sys_connection_properties", statement.GetTableName());
+																check = SecurityHelpers.MatchesWildcard("sys_connection_props", statement.GetTableName()) || SecurityHelpers.MatchesWildcard("sys_connection_properties", statement.GetTableName());
 																if (check)
 																{
 																	ConnectionPropertyList properties = ProviderConfig.BuildPropertyMetadata();
 																	ParameterCollection<string> propertyNames = this.connection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.f(); index++)
 																	{
-																		ColumnMeta property = properties.K(index);
-																		string propertyName = SecurityHelpers.mS(property.hu("PropertyName"));
+																		MetadataRow property = properties.K(index);
+																		string propertyName = SecurityHelpers.ToInvariantString(property.GetText("PropertyName"));
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
 																		// filled in.
-																		check = !PathHelpers.E(propertyName, "RTK") && !PathHelpers.E(propertyName, "OAuthClientId") && !PathHelpers.E(propertyName, "OAuthClientSecret");
+																		check = !PathHelpers.EqualsIgnoreCase(propertyName, "RTK") && !PathHelpers.EqualsIgnoreCase(propertyName, "OAuthClientId") && !PathHelpers.EqualsIgnoreCase(propertyName, "OAuthClientSecret");
 																		if (check)
 																		{
 																			check = propertyNames.Contains(propertyName);
 																			if (check)
 																			{
-																				properties.K(index).oo("Value", this.connection.GetConnectionProperty(propertyName));
+																				properties.K(index).SetValue("Value", this.connection.GetConnectionProperty(propertyName));
 																			}
 																		}
 																	}
@@ -608,14 +608,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																}
 																else
 																{
-																	check = SecurityHelpers.np("sys_sqlinfo", statement.GetTableName());
+																	check = SecurityHelpers.MatchesWildcard("sys_sqlinfo", statement.GetTableName());
 																	if (check)
 																	{
 																		rows = this.GetSqlInfo(statement.GetCriteria(), this.connection);
 																	}
 																	else
 																	{
-																		check = SecurityHelpers.np("sys_querystats", statement.GetTableName());
+																		check = SecurityHelpers.MatchesWildcard("sys_querystats", statement.GetTableName());
 																		if (check)
 																		{
 																			string id = this.GetCriteriaValue(statement, "Id", parameters);
@@ -624,7 +624,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																		}
 																		else
 																		{
-																			check = SecurityHelpers.np("sys_syncstatus", statement.GetTableName());
+																			check = SecurityHelpers.MatchesWildcard("sys_syncstatus", statement.GetTableName());
 																			if (check)
 																			{
 																				string replicateQuery = this.GetCriteriaValue(statement, "Query", parameters);
@@ -632,21 +632,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			}
 																			else
 																			{
-																				check = SecurityHelpers.np("sys_identity", statement.GetTableName());
+																				check = SecurityHelpers.MatchesWildcard("sys_identity", statement.GetTableName());
 																				if (check)
 																				{
 																					rows = this.GetIdentities();
 																				}
 																				else
 																				{
-																					check = SecurityHelpers.np("sys_options", statement.GetTableName());
+																					check = SecurityHelpers.MatchesWildcard("sys_options", statement.GetTableName());
 																					if (check)
 																					{
 																						rows = GetOptions(statement.GetCriteria());
 																					}
 																					else
 																					{
-																						check = SecurityHelpers.np("sys_information", statement.GetTableName());
+																						check = SecurityHelpers.MatchesWildcard("sys_information", statement.GetTableName());
 																						if (check)
 																						{
 																							rows = this.GetInformation();
@@ -672,35 +672,35 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			// A null row list becomes an empty one. This covers a recognized table that no branch
 			// produced rows for, and criteria that evaluated to false.
-			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<ColumnMeta>() : rows, (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
+			ResultSetWrapper wrapper = new ResultSetWrapper((rows == null) ? new ParameterCollection<MetadataRow>() : rows, (EvdeFen.Sql.SqlStatement)statement, this.connection, (ResultSetContext)null);
 			result = wrapper;
 		}
 		return result;
 	}
 
 	// Gets a metadata of the Catalogs as a list of rows.
-	private ParameterCollection<ColumnMeta> GetCatalogs(ParameterCollection<ColumnOverride> customColumns) {
+	private ParameterCollection<MetadataRow> GetCatalogs(ParameterCollection<ColumnOverride> customColumns) {
 		CatalogInfo[] catalogs = null;
 		try{
 			catalogs = connection.b();
 		}catch(System.Exception ex){
-			throw new SerializationException("GetSchemas", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("GetSchemas", SecurityHelpers.GetMessage(ex), ex);
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = catalogs != null;
 		if (check) {
 			CatalogInfo[] items = catalogs;
 			for (int index = 0; index < items.Length; index++) {
 				CatalogInfo catalog = items[index];
-				ColumnMeta row = RowFactory.y();
-				row.oo("CatalogName", catalog.GetCatalogName());
+				MetadataRow row = RowFactory.Create();
+				row.SetValue("CatalogName", catalog.GetCatalogName());
 				check = customColumns != null;
 				if (check) {
 					RowCursor<ColumnOverride> cursor = customColumns.i();
 					try {
 						while (cursor.MoveNext()) {
 							ColumnOverride custom = cursor.get_Current();
-							row.oo(custom.Name, catalog.GetExtraInfo(custom.Value));
+							row.SetValue(custom.Name, catalog.GetExtraInfo(custom.Value));
 						}
 					} finally {
 						check = cursor == null;
@@ -712,31 +712,31 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				rows.Add(row);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the metadata of the Schemas.
-	private ParameterCollection<ColumnMeta> GetSchemas(string catalog) {
+	private ParameterCollection<MetadataRow> GetSchemas(string catalog) {
 		SchemaInfo[] schemas = null;
 		try{
 			schemas = connection.E(catalog);
 		}catch(System.Exception ex){
-			throw new SerializationException("GetCatalogs", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("GetCatalogs", SecurityHelpers.GetMessage(ex), ex);
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = schemas != null;
 		if (check) {
 			SchemaInfo[] items = schemas;
 			for (int index = 0; index < items.Length; index++) {
 				SchemaInfo schema = items[index];
-				ColumnMeta row = RowFactory.y();
-				row.oo("CatalogName", schema.GetCatalogName());
-				row.oo("SchemaName", schema.GetSchemaName());
+				MetadataRow row = RowFactory.Create();
+				row.SetValue("CatalogName", schema.GetCatalogName());
+				row.SetValue("SchemaName", schema.GetSchemaName());
 				rows.Add(row);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -758,7 +758,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of tables names available for a given table of a given schema.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetTables(string catalog, string schema, string tableName, string[] tableTypes, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetTables(string catalog, string schema, string tableName, string[] tableTypes, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableQueryOptions options = new TableQueryOptions();
 		options.p = connection.Qt(DbOptions.ExpandCatalogSchemas, true);
@@ -781,30 +781,30 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		catch (System.Exception ex)
 		{
-			throw new SerializationException("", SecurityHelpers.RK(ex), ex);
+			throw new SerializationException("", SecurityHelpers.GetMessage(ex), ex);
 		}
 		// The source received only the derived name, so rows are filtered again here by the stored
 		// pattern.
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.tableNamePattern, "TableName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < tables.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			TableInfo info = tables.D(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("TableType", info.GetTableType());
-			row.oo("Description", info.GetRemark());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("TableType", info.GetTableType());
+			row.SetValue("Description", info.GetRemark());
 			check = customColumns != null;
 			if (check)
 			{
@@ -814,7 +814,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, info.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, info.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -828,21 +828,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// <summary>
 	// Returns the identities of the rows affected by the last batch operation.
 	// </summary>
-	private ParameterCollection<ColumnMeta> GetIdentities()
+	private ParameterCollection<MetadataRow> GetIdentities()
 	{
 		TransactionBatch batch = connection.ss();
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		if (batch != null)
 		{
 			string keyColumn = FirstKeyColumnName(batch.U(), (IDataConnection)this.connection);
-			ParameterCollection<ColumnMeta> results = batch.V();
+			ParameterCollection<MetadataRow> results = batch.V();
 			string batchId = batch.H();
 			SqlParser batchQuery = batch.f();
 			string operation = "UNKNOWN";
@@ -882,32 +882,32 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = results != null;
 			if (check)
 			{
-				RowCursor<ColumnMeta> cursor = results.i();
+				RowCursor<MetadataRow> cursor = results.i();
 				try
 				{
 					while (cursor.MoveNext())
 					{
-						ColumnMeta resultRow = cursor.get_Current();
-						ColumnMeta row = RowFactory.y();
+						MetadataRow resultRow = cursor.get_Current();
+						MetadataRow row = RowFactory.Create();
 						// Id is read from the table's first key column. When no key column is
 						// known, the result's own "Id" cell is used instead.
-						row.oo("Id", resultRow.hu(SecurityHelpers.mg(keyColumn) ? "Id" : keyColumn));
-						row.oo("Batch", batchId);
-						row.oo("Operation", operation);
+						row.SetValue("Id", resultRow.GetText(SecurityHelpers.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+						row.SetValue("Batch", batchId);
+						row.SetValue("Operation", operation);
 						// A row that does not report Success as true is treated as failed. A
 						// Message is only written when an error message exists.
-						check = SecurityHelpers.nU(resultRow.hu("Success"), false);
+						check = SecurityHelpers.ParseBool(resultRow.GetText("Success"), false);
 						if (!check)
 						{
-							string errorMessage = resultRow.hu("ErrorMessage");
-							string statusCode = resultRow.hu("ErrorStatusCode");
-							check = SecurityHelpers.mg(errorMessage);
+							string errorMessage = resultRow.GetText("ErrorMessage");
+							string statusCode = resultRow.GetText("ErrorStatusCode");
+							check = SecurityHelpers.IsNullOrEmpty(errorMessage);
 							if (!check)
 							{
 								// The message is "status:message", for example "404:Not found". It
 								// is plain "FAILED" when no status code came back.
-								string message = SecurityHelpers.mg(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
-								row.oo("Message", message);
+								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
+								row.SetValue("Message", message);
 							}
 						}
 						rows.Add(row);
@@ -945,27 +945,27 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					int statusCodeIndex = metadata.H("ErrorStatusCode", (string)null);
 					int errorMessageIndex = metadata.H("ErrorMessage", (string)null);
 					// -1 means no key column, so Id is left out of the rows below.
-					int keyIndex = SecurityHelpers.mg(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
+					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
 					while (resultSet.Next())
 					{
-						ColumnMeta row = RowFactory.y();
+						MetadataRow row = RowFactory.Create();
 						check = keyIndex > -1;
 						if (check)
 						{
-							row.oo("Id", (string)resultSet.GetValue(keyIndex, 16));
+							row.SetValue("Id", (string)resultSet.GetValue(keyIndex, 16));
 						}
-						row.oo("Batch", batchId);
-						row.oo("Operation", operation);
+						row.SetValue("Batch", batchId);
+						row.SetValue("Operation", operation);
 						check = (bool)resultSet.GetValue(successIndex, 3);
 						if (!check)
 						{
 							string errorMessage = (string)resultSet.GetValue(errorMessageIndex, 16);
 							string statusCode = (string)resultSet.GetValue(statusCodeIndex, 16);
-							check = SecurityHelpers.mg(errorMessage);
+							check = SecurityHelpers.IsNullOrEmpty(errorMessage);
 							if (!check)
 							{
-								string message = SecurityHelpers.mg(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
-								row.oo("Message", message);
+								string message = SecurityHelpers.IsNullOrEmpty(statusCode) ? ("FAILED") : (statusCode + ":" + errorMessage);
+								row.SetValue("Message", message);
 							}
 						}
 						rows.Add(row);
@@ -1002,38 +1002,38 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of description of Index
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetIndexes(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetIndexes(string catalog, string schema, string tableName)
 	{
 		IndexInfoSet indexes = null;
 		indexes = connection.m(catalog, schema, tableName);
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			indexes.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			indexes.G(5, this.tableNamePattern, "TableName");
 		}
 		for (int index = 0; index < indexes.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			IndexInfo info = indexes.n(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("IndexName", info.GetIndexName());
-			row.oo("ColumnName", info.GetColumnName());
-			row.oo("IsUnique", "" + info.GetIsUnique());
-			row.oo("IsPrimary", "" + info.GetIsprimary());
-			row.oo("Type", "" + info.GetType());
-			row.oo("SortOrder", info.GetSortOrder());
-			row.oo("Ordinal_Position", "" + info.GetOrdinal());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("IndexName", info.GetIndexName());
+			row.SetValue("ColumnName", info.GetColumnName());
+			row.SetValue("IsUnique", "" + info.GetIsUnique());
+			row.SetValue("IsPrimary", "" + info.GetIsprimary());
+			row.SetValue("Type", "" + info.GetType());
+			row.SetValue("SortOrder", info.GetSortOrder());
+			row.SetValue("Ordinal_Position", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1052,30 +1052,30 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of views names available for a given catalog and schema name.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableSet views = connection.r(catalog, schema, viewName);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			views.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			views.G(5, this.tableNamePattern, "TableName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < views.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			TableInfo info = views.D(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("TableName", info.GetTableName());
-			row.oo("TableType", info.GetTableType());
-			row.oo("Description", info.GetRemark());
-			row.oo("IsUpdateable", GetIsUpdateable(info, "VIEW"));
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("TableName", info.GetTableName());
+			row.SetValue("TableType", info.GetTableType());
+			row.SetValue("Description", info.GetRemark());
+			row.SetValue("IsUpdateable", GetIsUpdateable(info, "VIEW"));
 			check = customColumns != null;
 			if (check)
 			{
@@ -1085,7 +1085,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, info.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, info.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -1099,7 +1099,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1118,15 +1118,15 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of tables and views available for a given catalog and schema name.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetTablesAndViews(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetTablesAndViews(string catalog, string schema, string tableName)
 	{
 		TableSet tables = connection.T(catalog, schema, tableName, false);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			tables.G(5, this.tableNamePattern, "TableName");
@@ -1137,7 +1137,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			tables.U();
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < tables.f(); index++)
 		{
 			// Values are added by position, so their order must match tablesViewsColumns exactly:
@@ -1154,7 +1154,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			values.Add(GetIsUpdateable(info, null));
 			// A TABLE row fills the table extras and puts null in every view slot. Any other type
 			// does the reverse, so every row has the same width.
-			bool isTable = SecurityHelpers.np("TABLE", info.GetTableType());
+			bool isTable = SecurityHelpers.MatchesWildcard("TABLE", info.GetTableType());
 			// When a customized group is null, its slots are skipped entirely instead of being
 			// padded with nulls.
 			check = customTables != null;
@@ -1218,7 +1218,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			RowProxy row = new RowProxy(new MetadataRowSource("", new RowValueSet(false, tablesViewsColumnIndex, values, (ObjectList2)null)), true);
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1240,7 +1240,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The list of columns names available for a given table of a given schema and data types.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetColumnRows(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetColumnRows(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
 		ColumnInfoSet columns = new ColumnInfoSet();
 		// keyType 2 or higher takes the key-aware column fetch. If a fetch fails, the error goes
@@ -1255,7 +1255,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
 		else
@@ -1277,32 +1277,32 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
-		check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.tableNamePattern, null) || this.tableNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.tableNamePattern, "TableName");
 		}
-		check = !SecurityHelpers.ig(this.columnNamePattern, null) || this.columnNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check)
 		{
 			columns.G(5, this.columnNamePattern, "ColumnName");
 		}
 		string pseudoColumns = connection.GetConnectionProperty("PseudoColumns");
-		var pseudoColumnRules = ColumnDefinitionFactory.c(pseudoColumns, tableName);
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		var pseudoColumnRules = ColumnDefinitionFactory.GetPseudoColumns(pseudoColumns, tableName);
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.f(); index++)
 		{
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			ColumnInfo column = columns.c(index);
-			bool isPseudoColumn = SecurityHelpers.nU(column.GetExtraInfo("IsPseudoColumn"), false);
+			bool isPseudoColumn = SecurityHelpers.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
 			// When IsPseudoColumn is requested, only pseudo columns are returned. Otherwise
 			// ordinary columns are returned, plus only those pseudo columns that the PseudoColumns
 			// property allows for this table.
@@ -1317,7 +1317,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			else
 			{
-				check = !isPseudoColumn || ColumnDefinitionFactory.D(pseudoColumnRules, column.GetColumnName());
+				check = !isPseudoColumn || ColumnDefinitionFactory.NamesColumn(pseudoColumnRules, column.GetColumnName());
 				if (!check)
 				{
 					continue;
@@ -1327,7 +1327,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = keyType == 3;
 			if (check)
 			{
-				check = ((ColumnFilter)(object)columns).m(index);
+				check = ((ColumnFilter)columns).m(index);
 				if (!check)
 				{
 					continue;
@@ -1338,19 +1338,19 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = columnName != null;
 			if (check)
 			{
-				check = SecurityHelpers.np(columnName, columns.H(index));
+				check = SecurityHelpers.MatchesWildcard(columnName, columns.H(index));
 				if (!check)
 				{
 					continue;
 				}
 			}
 
-			row.oo("CatalogName", column.GetCatalogName());
-			row.oo("SchemaName", column.GetSchemaName());
-			row.oo("TableName", column.GetTableName());
-			row.oo("ColumnName", column.GetColumnName());
+			row.SetValue("CatalogName", column.GetCatalogName());
+			row.SetValue("SchemaName", column.GetSchemaName());
+			row.SetValue("TableName", column.GetTableName());
+			row.SetValue("ColumnName", column.GetColumnName());
 			int dataType = column.GetDataType();
-			row.oo("DataType", "" + dataType);
+			row.SetValue("DataType", "" + dataType);
 			string dataTypeName = null;
 			check = this.dataTypeExtension != null;
 			if (check)
@@ -1359,44 +1359,44 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 			// The generic name for the type code is the fallback when there is no extension, or
 			// when it gives an empty name.
-			check = SecurityHelpers.mg(dataTypeName);
+			check = SecurityHelpers.IsNullOrEmpty(dataTypeName);
 			if (check)
 			{
 				dataTypeName = DataTypeNames.b(dataType);
 			}
-			row.oo("DataTypeName", dataTypeName);
+			row.SetValue("DataTypeName", dataTypeName);
 			// A size of -1 means unknown, and the cell is left unset. Scale and precision follow
 			// the same rule below.
 			check = column.GetColumnSize() > -1;
 			if (check)
 			{
-				row.oo("Length", "" + column.GetColumnSize());
+				row.SetValue("Length", "" + column.GetColumnSize());
 			}
 			check = column.GetScale() > -1;
 			if (check)
 			{
-				row.oo("NumericScale", "" + column.GetScale());
+				row.SetValue("NumericScale", "" + column.GetScale());
 			}
-			row.oo("IsNullable", "" + column.GetIsNullable());
-			row.oo("Description", column.GetDescription());
-			row.oo("Ordinal", "" + column.GetOrdinal());
-			row.oo("IsAutoIncrement", "" + column.GetIsAutoIncrement());
-			row.oo("IsGeneratedColumn", "" + column.GetIsDbGenerated());
-			row.oo("IsOwnedByDb", "" + column.GetIsOwnedByDB());
-			row.oo("IsReadOnly", "" + column.GetIsReadonly());
-			row.oo("IsKey", "" + column.GetIsKey());
+			row.SetValue("IsNullable", "" + column.GetIsNullable());
+			row.SetValue("Description", column.GetDescription());
+			row.SetValue("Ordinal", "" + column.GetOrdinal());
+			row.SetValue("IsAutoIncrement", "" + column.GetIsAutoIncrement());
+			row.SetValue("IsGeneratedColumn", "" + column.GetIsDbGenerated());
+			row.SetValue("IsOwnedByDb", "" + column.GetIsOwnedByDB());
+			row.SetValue("IsReadOnly", "" + column.GetIsReadonly());
+			row.SetValue("IsKey", "" + column.GetIsKey());
 			check = column.GetIsKey();
 			if (check)
 			{
-				row.oo("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
+				row.SetValue("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
 			}
-			bool isArray = SecurityHelpers.nU(column.GetExtraInfo("IsArray"), false);
-			row.oo("IsArray", isArray ? "true" : "false");
-			row.oo("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+			bool isArray = SecurityHelpers.ParseBool(column.GetExtraInfo("IsArray"), false);
+			row.SetValue("IsArray", isArray ? "true" : "false");
+			row.SetValue("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 			check = column.GetPrecision() > -1;
 			if (check)
 			{
-				row.oo("NumericPrecision", "" + column.GetPrecision());
+				row.SetValue("NumericPrecision", "" + column.GetPrecision());
 			}
 			check = customColumns != null;
 			if (check)
@@ -1407,7 +1407,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					while (cursor.MoveNext())
 					{
 						ColumnOverride custom = cursor.get_Current();
-						row.oo(custom.Name, column.GetExtraInfo(custom.Value));
+						row.SetValue(custom.Name, column.GetExtraInfo(custom.Value));
 					}
 				}
 				finally
@@ -1419,17 +1419,17 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					}
 				}
 			}
-			row.oo("IsHidden", "" + column.GetIsHidden());
+			row.SetValue("IsHidden", "" + column.GetIsHidden());
 			// In key-only mode, IsKey is overwritten with true after the general value set above.
 			check = keyType == 3;
 			if (check)
 			{
-				row.oo("IsKey", "true");
-				row.oo("IsForeignKey", "false");
+				row.SetValue("IsKey", "true");
+				row.SetValue("IsForeignKey", "false");
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -1454,9 +1454,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// <returns>
 	// The description available for a given table of a given schema and data types.
 	// </returns>
-	private ParameterCollection<ColumnMeta> GetKeyColumns(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetKeyColumns(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
-		ParameterCollection<ColumnMeta> result;
+		ParameterCollection<MetadataRow> result;
 		bool check = keyType == 4;
 		if (check)
 		{
@@ -1472,8 +1472,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			else
 			{
 				// Primary key rows come first and foreign key rows follow, in one list.
-				ParameterCollection<ColumnMeta> keys = this.GetPrimaryKeys(catalog, schema, tableName);
-				keys.K((ICollection<ColumnMeta>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
+				ParameterCollection<MetadataRow> keys = this.GetPrimaryKeys(catalog, schema, tableName);
+				keys.K((ICollection<MetadataRow>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
 				result = keys;
 			}
 		}
@@ -1481,7 +1481,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Returns the keycolumns metadata. Primary keys only
-	private ParameterCollection<ColumnMeta> GetPrimaryKeys(string catalog, string schema, string tableName)
+	private ParameterCollection<MetadataRow> GetPrimaryKeys(string catalog, string schema, string tableName)
 	{
 		ColumnInfoSet columns = connection.X(catalog, schema, tableName);
 		ColumnInfoSet keys = new ColumnInfoSet();
@@ -1495,22 +1495,22 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				keys.f(column);
 			}
 		}
-		ParameterCollection<ColumnMeta> result = FormatPrimaryKeys(keys.K());
+		ParameterCollection<MetadataRow> result = FormatPrimaryKeys(keys.K());
 		return result;
 	}
 
 	// Returns foreign keys metadata
-	private ParameterCollection<ColumnMeta> GetForeignKeys(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
+	private ParameterCollection<MetadataRow> GetForeignKeys(string catalog, string schema, string tableName, string columnName, int keyType, bool includePseudoColumns, ParameterCollection<ColumnOverride> customColumns)
 	{
 		ForeignKeyInfo[] foreignKeys = new ForeignKeyInfo[0];
-		ParameterCollection<ColumnMeta> result;
+		ParameterCollection<MetadataRow> result;
 		bool isExport = keyType == 6;
 		if (isExport)
 		{
 			try{
 				foreignKeys = connection.g(catalog, schema, tableName, 2);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
@@ -1520,7 +1520,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			try{
 				foreignKeys = connection.g(catalog, schema, tableName, 1);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.T(ex), 1);
+				connection.QB(CryptoWrapException.GetMessage(ex), 1);
 			}
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -1528,101 +1528,101 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Gets a metadata of the Procedures as a list of rows.
-	private ParameterCollection<ColumnMeta> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
+	private ParameterCollection<MetadataRow> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
 		ProcedureSet procedures = connection.M(catalog, schema, procedureName, false);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedures.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.procedureNamePattern, null) || this.procedureNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
 			procedures.G(5, this.procedureNamePattern, "ProcedureName");
 		}
 		// ProcedureType is only applied as a filter when it is non-empty.
-		check = !SecurityHelpers.mg(procedureType);
+		check = !SecurityHelpers.IsNullOrEmpty(procedureType);
 		if (check) {
 			procedures.G(5, procedureType, "ProcedureType");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedures.f(); index++) {
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			SpInfo info = procedures.m(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("ProcedureName", info.GetProcedureName());
-			row.oo("Description", info.GetDescription());
-			row.oo("ProcedureType", info.GetProcedureType());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("ProcedureName", info.GetProcedureName());
+			row.SetValue("Description", info.GetDescription());
+			row.SetValue("ProcedureType", info.GetProcedureType());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Gets a metadata of the SP parameters as a list of rows.
-	private ParameterCollection<ColumnMeta> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
+	private ParameterCollection<MetadataRow> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
 		ParameterCollection procedureParameters = connection.A(catalog, schema, procedureName);
-		bool check = !SecurityHelpers.ig(this.schemaNamePattern, null) || this.schemaNamePattern == null;
+		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.schemaNamePattern, "SchemaName");
 		}
-		check = !SecurityHelpers.ig(this.procedureNamePattern, null) || this.procedureNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.procedureNamePattern, "ProcedureName");
 		}
-		check = !SecurityHelpers.ig(this.columnNamePattern, null) || this.columnNamePattern == null;
+		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.columnNamePattern, "ColumnName");
 		}
-		check = !SecurityHelpers.mg(parameterName);
+		check = !SecurityHelpers.IsNullOrEmpty(parameterName);
 		if (check) {
 			procedureParameters.G(5, parameterName, "ColumnName");
 		}
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < procedureParameters.f(); index++) {
-			ColumnMeta row = RowFactory.y();
+			MetadataRow row = RowFactory.Create();
 			SpParameterInfo info = procedureParameters.n(index);
-			row.oo("CatalogName", info.GetCatalogName());
-			row.oo("SchemaName", info.GetSchemaName());
-			row.oo("ProcedureName", info.GetProcedureName());
-			row.oo("ColumnName", info.GetParameterName());
-			row.oo("Direction", "" + info.GetParamType());
-			row.oo("DataType", "" + info.GetDataType());
-			row.oo("DataTypeName", info.GetDataTypeName());
-			row.oo("NumericPrecision", "" + info.GetPrecision());
-			row.oo("Length", "" + info.GetColumnSize());
-			row.oo("NumbericScale", "" + info.GetScale());
-			row.oo("IsNullable", "" + info.GetIsNullable());
-			row.oo("IsRequired", "" + info.GetIsRequired());
-			bool isArray = SecurityHelpers.nU(info.GetExtraInfo("IsArray"), false);
-			row.oo("IsArray", isArray ? "true" : "false");
-			row.oo("Description", info.GetDescription());
-			row.oo("Ordinal", "" + info.GetOrdinal());
+			row.SetValue("CatalogName", info.GetCatalogName());
+			row.SetValue("SchemaName", info.GetSchemaName());
+			row.SetValue("ProcedureName", info.GetProcedureName());
+			row.SetValue("ColumnName", info.GetParameterName());
+			row.SetValue("Direction", "" + info.GetParamType());
+			row.SetValue("DataType", "" + info.GetDataType());
+			row.SetValue("DataTypeName", info.GetDataTypeName());
+			row.SetValue("NumericPrecision", "" + info.GetPrecision());
+			row.SetValue("Length", "" + info.GetColumnSize());
+			row.SetValue("NumbericScale", "" + info.GetScale());
+			row.SetValue("IsNullable", "" + info.GetIsNullable());
+			row.SetValue("IsRequired", "" + info.GetIsRequired());
+			bool isArray = SecurityHelpers.ParseBool(info.GetExtraInfo("IsArray"), false);
+			row.SetValue("IsArray", isArray ? "true" : "false");
+			row.SetValue("Description", info.GetDescription());
+			row.SetValue("Ordinal", "" + info.GetOrdinal());
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the statistics of the executed queries.
-	private ParameterCollection<ColumnMeta> GetQueryStats(string connectionId, string id)
+	private ParameterCollection<MetadataRow> GetQueryStats(string connectionId, string id)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		QueryStatEntry[] stats = QueryStatSource.f(connectionId, id);
 		for (int index = 0; index < stats.Length; index++)
 		{
 			QueryStatEntry entry = stats[index];
 			rows.Add(ToQueryStatRow(entry));
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the metadata of the Replication Queries.
-	private ParameterCollection<ColumnMeta> GetSyncStatus(string query)
+	private ParameterCollection<MetadataRow> GetSyncStatus(string query)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		SqlReplicateStatement replicate = null;
-		bool check = SecurityHelpers.mg(query);
+		bool check = SecurityHelpers.IsNullOrEmpty(query);
 		// An empty query lists the status of every replication. Otherwise the query is parsed as a
 		// REPLICATE statement.
 		if (!check)
@@ -1633,50 +1633,50 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		status.O(replicate);
 		while (status.w())
 		{
-			ColumnMeta row = RowFactory.y();
-			row.oo("ReplicateId", status.j());
-			row.oo("Query", status.q());
-			row.oo("Source", status.S());
-			row.oo("Destination", status.D());
-			row.oo("Other", status.m());
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("ReplicateId", status.j());
+			row.SetValue("Query", status.q());
+			row.SetValue("Source", status.S());
+			row.SetValue("Destination", status.D());
+			row.SetValue("Other", status.m());
 			check = status.G() != null;
 			if (check)
 			{
-				row.oo("LastModTime", status.G().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastModTime", status.G().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
 			check = status.f() != null;
 			if (check)
 			{
-				row.oo("LastRunTime", status.f().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastRunTime", status.f().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
-			row.oo("AffectedRows", "" + status.c());
+			row.SetValue("AffectedRows", "" + status.c());
 			check = status.O() != null;
 			if (check)
 			{
-				row.oo("Info", status.O());
+				row.SetValue("Info", status.O());
 			}
 			check = status.r() != null;
 			if (check)
 			{
-				row.oo("Status", status.r());
+				row.SetValue("Status", status.r());
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Formats the statistics of one query as a row.
-	private static ColumnMeta ToQueryStatRow(QueryStatEntry entry)
+	private static MetadataRow ToQueryStatRow(QueryStatEntry entry)
 	{
-		ColumnMeta row = RowFactory.y();
-		row.oo("Id", entry.O);
-		row.oo("ConnectionId", entry.u);
-		row.oo("Sql", entry.bci);
-		row.oo("IsRunning", entry.bcj ? "true" : "false");
-		row.oo("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
-		row.oo("AffectedRows", "" + entry.I);
-		ColumnMeta result = row;
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Id", entry.O);
+		row.SetValue("ConnectionId", entry.u);
+		row.SetValue("Sql", entry.bci);
+		row.SetValue("IsRunning", entry.bcj ? "true" : "false");
+		row.SetValue("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
+		row.SetValue("AffectedRows", "" + entry.I);
+		MetadataRow result = row;
 		return result;
 	}
 
@@ -1693,7 +1693,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				catalogsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				catalogsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				catalogsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				EnsureCustomCatalogs();
 				isMissing = customCatalogs != null;
 				if (isMissing)
@@ -1704,7 +1704,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							catalogsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_catalogs", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							catalogsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_catalogs", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1733,8 +1733,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				schemasColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				schemasColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				schemasColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				schemasColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				schemasColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(schemasColumns.T(typeof(ColumnInfo)));
@@ -1751,12 +1751,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				tablesViewsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 				// The merged list holds the sys_tables customizations followed by the sys_views
 				// ones. GetTablesAndViews appends its values in this same order, so the two must
 				// change together.
@@ -1770,7 +1770,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							tablesViewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tablesviews", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesViewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tablesviews", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1806,11 +1806,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				tablesColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
 				EnsureCustomTables();
 				isMissing = customTables != null;
 				if (isMissing)
@@ -1821,7 +1821,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							tablesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_tables", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_tables", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1849,12 +1849,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				viewsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 				EnsureCustomViews();
 				isMissing = customViews != null;
 				if (isMissing)
@@ -1865,7 +1865,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 						while (cursor.MoveNext())
 						{
 							ColumnOverride custom = cursor.get_Current();
-							viewsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_views", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							viewsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_views", custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					finally
@@ -1893,16 +1893,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				informationColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				informationColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(informationColumns.T(typeof(ColumnInfo)));
@@ -1947,28 +1947,28 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static void AddColumnsMetadata(ParameterCollection<ColumnInfo> table, string catalog, string schema, string tableName, ParameterCollection<ColumnOverride> customColumns)
 	{
 		int ordinal = 0;
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-		table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 		NameMap extraInfo = new NameMap();
 		extraInfo.w("IsPseudoColumn", "true");
 		// This column carries the IsPseudoColumn extra info flag that GetColumnRows reads back.
-		table.Add(ColumnDefinitionFactory.I(catalog, schema, tableName, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
+		table.Add(ColumnDefinitionFactory.CreateWithExtraInfo(catalog, schema, tableName, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
 		bool check = customColumns != null;
 		if (check)
 		{
@@ -1978,7 +1978,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				while (cursor.MoveNext())
 				{
 					ColumnOverride custom = cursor.get_Current();
-					table.Add(ColumnDefinitionFactory.d(catalog, schema, tableName, custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, custom.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			finally
@@ -2002,10 +2002,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				identityColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				identityColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(identityColumns.T(typeof(ColumnInfo)));
@@ -2022,16 +2022,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				indexesColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				indexesColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(indexesColumns.T(typeof(ColumnInfo)));
@@ -2048,11 +2048,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				proceduresColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				proceduresColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(proceduresColumns.T(typeof(ColumnInfo)));
@@ -2069,21 +2069,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				procedureParametersColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				procedureParametersColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(procedureParametersColumns.T(typeof(ColumnInfo)));
@@ -2100,18 +2100,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				keyColumnsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				keyColumnsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(keyColumnsColumns.T(typeof(ColumnInfo)));
@@ -2128,18 +2128,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				foreignKeysColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				foreignKeysColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(foreignKeysColumns.T(typeof(ColumnInfo)));
@@ -2156,16 +2156,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				connectionPropsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				connectionPropsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(connectionPropsColumns.T(typeof(ColumnInfo)));
@@ -2182,8 +2182,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				sqlInfoColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				sqlInfoColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				sqlInfoColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				sqlInfoColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				sqlInfoColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(sqlInfoColumns.T(typeof(ColumnInfo)));
@@ -2200,12 +2200,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				queryStatsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
-				queryStatsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
+				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(queryStatsColumns.T(typeof(ColumnInfo)));
@@ -2222,16 +2222,16 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				syncStatusColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
-				syncStatusColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(syncStatusColumns.T(typeof(ColumnInfo)));
@@ -2248,8 +2248,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				optionsColumns = new ParameterCollection<ColumnInfo>();
 				int ordinal = 0;
-				optionsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-				optionsColumns.Add(ColumnDefinitionFactory.d("EvdeFen", "MySQL", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				optionsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+				optionsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
 		ColumnInfoSet result = new ColumnInfoSet(optionsColumns.T(typeof(ColumnInfo)));
@@ -2306,12 +2306,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 					if (!check) {
 						throw new SerializationException("ParseReference", MessageFormatter.y("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
-					check = SecurityHelpers.mg(name) || SecurityHelpers.mg(value);
+					check = SecurityHelpers.IsNullOrEmpty(name) || SecurityHelpers.IsNullOrEmpty(value);
 					if (!check) {
 						overrides.Add(new ColumnOverride(name, value));
 					}
 				} catch (System.Exception ex) {
-					throw new SerializationException("", SecurityHelpers.RK(ex), ex);
+					throw new SerializationException("", SecurityHelpers.GetMessage(ex), ex);
 				}
 			}
 			result = overrides;
@@ -2320,90 +2320,90 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Format of the given foreign key.
-	private ParameterCollection<ColumnMeta> FormatForeignKeys(ForeignKeyInfo[] foreignKeys, string foreignKeyType)
+	private ParameterCollection<MetadataRow> FormatForeignKeys(ForeignKeyInfo[] foreignKeys, string foreignKeyType)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < foreignKeys.Length; index++)
 		{
 			ForeignKeyInfo foreignKey = foreignKeys[index];
-			ColumnMeta row = RowFactory.y();
-			row.oo("CatalogName", foreignKey.GetFkCatalogName());
-			row.oo("SchemaName", foreignKey.GetFkSchemaName());
-			row.oo("TableName", foreignKey.GetFkTableName());
-			row.oo("ColumnName", foreignKey.GetFkColumnName());
-			row.oo("IsKey", "false");
-			row.oo("IsForeignKey", "true");
-			row.oo("PrimaryKeyName", foreignKey.GetPkName());
-			row.oo("ForeignKeyName", foreignKey.GetFkName());
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("CatalogName", foreignKey.GetFkCatalogName());
+			row.SetValue("SchemaName", foreignKey.GetFkSchemaName());
+			row.SetValue("TableName", foreignKey.GetFkTableName());
+			row.SetValue("ColumnName", foreignKey.GetFkColumnName());
+			row.SetValue("IsKey", "false");
+			row.SetValue("IsForeignKey", "true");
+			row.SetValue("PrimaryKeyName", foreignKey.GetPkName());
+			row.SetValue("ForeignKeyName", foreignKey.GetFkName());
 			string referencedCatalog = foreignKey.GetPkCatalogName();
 			// A missing referenced catalog or schema falls back to the connection's own catalog or
 			// schema.
-			row.oo("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
+			row.SetValue("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
 			string referencedSchema = foreignKey.GetPkSchemaName();
-			row.oo("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
-			row.oo("ReferencedTableName", foreignKey.GetPkTableName());
-			row.oo("ReferencedColumnName", foreignKey.GetPkColumnName());
-			row.oo("ForeignKeyType", foreignKeyType);
+			row.SetValue("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
+			row.SetValue("ReferencedTableName", foreignKey.GetPkTableName());
+			row.SetValue("ReferencedColumnName", foreignKey.GetPkColumnName());
+			row.SetValue("ForeignKeyType", foreignKeyType);
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Format of the given primary key.
-	private static ParameterCollection<ColumnMeta> FormatPrimaryKeys(ColumnInfo[] columns)
+	private static ParameterCollection<MetadataRow> FormatPrimaryKeys(ColumnInfo[] columns)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		for (int index = 0; index < columns.Length; index++)
 		{
 			ColumnInfo column = columns[index];
-			ColumnMeta row = RowFactory.y();
-			row.oo("CatalogName", column.GetCatalogName());
-			row.oo("SchemaName", column.GetSchemaName());
-			row.oo("TableName", column.GetTableName());
-			row.oo("ColumnName", column.GetColumnName());
-			row.oo("IsKey", "true");
-			row.oo("IsForeignKey", "false");
+			MetadataRow row = RowFactory.Create();
+			row.SetValue("CatalogName", column.GetCatalogName());
+			row.SetValue("SchemaName", column.GetSchemaName());
+			row.SetValue("TableName", column.GetTableName());
+			row.SetValue("ColumnName", column.GetColumnName());
+			row.SetValue("IsKey", "true");
+			row.SetValue("IsForeignKey", "false");
 			string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
-			bool isEmpty = SecurityHelpers.mg(primaryKeyName);
+			bool isEmpty = SecurityHelpers.IsNullOrEmpty(primaryKeyName);
 			if (!isEmpty)
 			{
-				row.oo("PrimaryKeyName", primaryKeyName);
+				row.SetValue("PrimaryKeyName", primaryKeyName);
 			}
 			rows.Add(row);
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the rows whose column value matches the given value with the given operator.
-	private static ParameterCollection<ColumnMeta> FilterRows(string columnName, string operatorName, string value, ParameterCollection<ColumnMeta> rows)
+	private static ParameterCollection<MetadataRow> FilterRows(string columnName, string operatorName, string value, ParameterCollection<MetadataRow> rows)
 	{
-		ParameterCollection<ColumnMeta> matches = new ParameterCollection<ColumnMeta>();
-		RowCursor<ColumnMeta> cursor = rows.i();
+		ParameterCollection<MetadataRow> matches = new ParameterCollection<MetadataRow>();
+		RowCursor<MetadataRow> cursor = rows.i();
 		try
 		{
 			while (cursor.MoveNext())
 			{
-				ColumnMeta row = cursor.get_Current();
-				string cellValue = row.hu(columnName);
+				MetadataRow row = cursor.get_Current();
+				string cellValue = row.GetText(columnName);
 				bool check = cellValue != null;
 				if (check)
 				{
 					bool isMatch = false;
 					// Only LIKE and = are handled. Any other operator matches no row. A null cell
 					// never matches.
-					check = PathHelpers.E(operatorName, "LIKE");
+					check = PathHelpers.EqualsIgnoreCase(operatorName, "LIKE");
 					if (check)
 					{
-						isMatch = LikeMatcher.i(cellValue, SecurityHelpers.mC(value));
+						isMatch = LikeMatcher.i(cellValue, SecurityHelpers.LikeToRegex(value));
 					}
 					else
 					{
 						check = operatorName.Equals("=");
 						if (check)
 						{
-							isMatch = PathHelpers.E(cellValue, value);
+							isMatch = PathHelpers.EqualsIgnoreCase(cellValue, value);
 						}
 					}
 					check = isMatch;
@@ -2422,14 +2422,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				((IDisposable)cursor).Dispose();
 			}
 		}
-		ParameterCollection<ColumnMeta> result = matches;
+		ParameterCollection<MetadataRow> result = matches;
 		return result;
 	}
 
 	// Returns the sys_sqlinfo rows filtered by the given criteria.
-	private ParameterCollection<ColumnMeta> GetSqlInfo(SqlConditionNode criteria, DataConnectionHandle dataConnection)
+	private ParameterCollection<MetadataRow> GetSqlInfo(SqlConditionNode criteria, DataConnectionHandle dataConnection)
 	{
-		ParameterCollection<ColumnMeta> rows = BuildSqlInfo(dataConnection);
+		ParameterCollection<MetadataRow> rows = BuildSqlInfo(dataConnection);
 		bool check = criteria is SqlCriteria;
 		if (check)
 		{
@@ -2443,18 +2443,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				{
 					rows = FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString((string)null), rows);
 				}catch(System.Exception ex){
-					throw new SerializationException("", CryptoWrapException.T(ex), ex);
+					throw new SerializationException("", CryptoWrapException.GetMessage(ex), ex);
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the sys_options rows filtered by the given criteria.
-	private static ParameterCollection<ColumnMeta> GetOptions(SqlConditionNode criteria)
+	private static ParameterCollection<MetadataRow> GetOptions(SqlConditionNode criteria)
 	{
-		ParameterCollection<ColumnMeta> rows = GetOptionValues();
+		ParameterCollection<MetadataRow> rows = GetOptionValues();
 		bool check = criteria is SqlCriteria;
 		if (check)
 		{
@@ -2466,38 +2466,38 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				{
 					rows = FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString((string)null), rows);
 				}catch(System.Exception ex){
-					throw new SerializationException("", CryptoWrapException.T(ex), ex);
+					throw new SerializationException("", CryptoWrapException.GetMessage(ex), ex);
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the sys_information metadata.
-	private ParameterCollection<ColumnMeta> GetInformation()
+	private ParameterCollection<MetadataRow> GetInformation()
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
-		ColumnMeta row = RowFactory.y();
-		row.oo("Product", ProviderConfig.GetDefaultValue("Product"));
-		row.oo("Version", ProviderConfig.GetDefaultValue("Version"));
-		row.oo("Datasource", ProviderConfig.GetDefaultValue("Datasource"));
-		row.oo("NodeId", ProviderConfig.GetDefaultValue("NodeId"));
-		row.oo("HelpURL", ProviderConfig.GetDefaultValue("HelpURL"));
-		row.oo("License", ProviderConfig.GetDefaultValue("License"));
-		row.oo("Location", ProviderConfig.GetDefaultValue("Location"));
-		row.oo("Environment", ProviderConfig.GetDefaultValue("Environment"));
-		row.oo("DataSyncVersion", ProviderConfig.GetDefaultValue("DataSyncVersion"));
-		row.oo("DataSyncCategory", ProviderConfig.GetDefaultValue("DataSyncCategory"));
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Product", ProviderConfig.GetDefaultValue("Product"));
+		row.SetValue("Version", ProviderConfig.GetDefaultValue("Version"));
+		row.SetValue("Datasource", ProviderConfig.GetDefaultValue("Datasource"));
+		row.SetValue("NodeId", ProviderConfig.GetDefaultValue("NodeId"));
+		row.SetValue("HelpURL", ProviderConfig.GetDefaultValue("HelpURL"));
+		row.SetValue("License", ProviderConfig.GetDefaultValue("License"));
+		row.SetValue("Location", ProviderConfig.GetDefaultValue("Location"));
+		row.SetValue("Environment", ProviderConfig.GetDefaultValue("Environment"));
+		row.SetValue("DataSyncVersion", ProviderConfig.GetDefaultValue("DataSyncVersion"));
+		row.SetValue("DataSyncCategory", ProviderConfig.GetDefaultValue("DataSyncCategory"));
 		rows.Add(row);
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the SQL capabilities of the data source.
-	private ParameterCollection<ColumnMeta> BuildSqlInfo(DataConnectionHandle dataConnection)
+	private ParameterCollection<MetadataRow> BuildSqlInfo(DataConnectionHandle dataConnection)
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		string aggregates = "";
 		bool check = this.HasCapability("aggs");
 		if (check)
@@ -2603,14 +2603,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 		rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)connection.GetDbOption(DbOptions.PreferredCacheOptions)));
 		rows.Add(CreateSqlInfoRow("ENABLE_EF_ADVANCED_QUERY", MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
 	// Returns the option values.
-	private static ParameterCollection<ColumnMeta> GetOptionValues()
+	private static ParameterCollection<MetadataRow> GetOptionValues()
 	{
-		ParameterCollection<ColumnMeta> rows = new ParameterCollection<ColumnMeta>();
+		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		Array options = System.Enum.GetValues(typeof(DbOptions));
 		bool check = options != null;
 		if (check)
@@ -2651,7 +2651,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ParameterCollection<ColumnMeta> result = rows;
+		ParameterCollection<MetadataRow> result = rows;
 		return result;
 	}
 
@@ -2682,12 +2682,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatStringFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			// Items are trimmed and upper-cased. For example, " left, concat" becomes
 			// "LEFT,CONCAT". An empty setting returns the default list below.
 			foreach (string item in items)
@@ -2712,12 +2712,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatNumericFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			foreach (string item in items)
 			{
 				string name = item.Trim();
@@ -2740,12 +2740,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Filter sys_sqlinfo to restrict the return capabilities.
 	private static string FormatTimeDateFunctions(string functions)
 	{
-		bool isEmpty = SecurityHelpers.mg(functions);
+		bool isEmpty = SecurityHelpers.IsNullOrEmpty(functions);
 		string result;
 		if (!isEmpty)
 		{
 			TextBuffer buffer = new TextBuffer();
-			string[] items = SecurityHelpers.ie(functions, ',');
+			string[] items = SecurityHelpers.Split(functions, ',');
 			foreach (string item in items)
 			{
 				string name = item.Trim();
@@ -2766,22 +2766,22 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	}
 
 	// Formats given feature.
-	private static ColumnMeta CreateSqlInfoRow(string name, string value)
+	private static MetadataRow CreateSqlInfoRow(string name, string value)
 	{
-		ColumnMeta row = RowFactory.y();
-		row.oo("NAME", name);
-		row.oo("VALUE", value);
-		ColumnMeta result = row;
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("NAME", name);
+		row.SetValue("VALUE", value);
+		MetadataRow result = row;
 		return result;
 	}
 
 	// Formats given option.
-	private static ColumnMeta CreateOptionRow(string name, string value)
+	private static MetadataRow CreateOptionRow(string name, string value)
 	{
-		ColumnMeta row = RowFactory.y();
-		row.oo("Name", name);
-		row.oo("Value", value);
-		ColumnMeta result = row;
+		MetadataRow row = RowFactory.Create();
+		row.SetValue("Name", name);
+		row.SetValue("Value", value);
+		MetadataRow result = row;
 		return result;
 	}
 
@@ -2803,14 +2803,14 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static string GetIsUpdateable(TableInfo info, string tableType)
 	{
 		bool defaultValue;
-		bool check = SecurityHelpers.mg(tableType);
+		bool check = SecurityHelpers.IsNullOrEmpty(tableType);
 		if (check)
 		{
 			tableType = info.GetTableType();
 		}
 		// Views default to not updatable and everything else to updatable. An IsUpdateable extra
 		// info value overrides the default.
-		check = SecurityHelpers.np("VIEW", tableType);
+		check = SecurityHelpers.MatchesWildcard("VIEW", tableType);
 		if (check)
 		{
 			defaultValue = false;
@@ -2820,7 +2820,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			defaultValue = true;
 		}
 		
-		string result = SecurityHelpers.nU(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+		string result = SecurityHelpers.ParseBool(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
 		return result;
 	}
 
@@ -2990,7 +2990,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			while (enumerator.MoveNext())
 			{
 				SqlColumn column = enumerator.Current;
-				bool isMatch = PathHelpers.E(columnName, column.GetAlias()) || PathHelpers.E(columnName, column.GetColumnName());
+				bool isMatch = PathHelpers.EqualsIgnoreCase(columnName, column.GetAlias()) || PathHelpers.EqualsIgnoreCase(columnName, column.GetColumnName());
 				if (isMatch)
 				{
 					name = column.GetColumnName();
@@ -3011,7 +3011,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		// The value is looked up under the column name first. The alias is tried only when nothing
 		// was found and it differs. For example, "SELECT TableName AS t ... WHERE t = 'x'" is
 		// found through the alias.
-		bool found = value != null || PathHelpers.E(name, alias);
+		bool found = value != null || PathHelpers.EqualsIgnoreCase(name, alias);
 		string result;
 		if (!found)
 		{
@@ -3093,7 +3093,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		public bool MatchesName(ColumnOverride other)
 		{
 			bool result;
-			bool check = SecurityHelpers.np(Name, other.Name);
+			bool check = SecurityHelpers.MatchesWildcard(Name, other.Name);
 			if (check)
 			{
 				result = true;

@@ -99,7 +99,7 @@ namespace SshTransport
 
           packet = packets.ReadNext(true);
 
-          packetLength = (packet == null) ? 0 : PacketParser.q(packet);
+          packetLength = (packet == null) ? 0 : PacketParser.GetPacketLength(packet);
 
           try
           {
@@ -124,7 +124,7 @@ namespace SshTransport
             // an insert id of 0 or less is stored as null.
             if (marker == 0)
             {
-              OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+              OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
               hasMoreResults = ok.HasStatusFlag(8);
 
@@ -150,11 +150,11 @@ namespace SshTransport
             // other code becomes a SerializationException.
             if (marker == 255)
             {
-              ColumnDefinition error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+              ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
-              if (error.GetColumnType() == 1053)
+              if (error.GetErrorCode() == 1053)
               {
-                throw new ServerException("QueryResult", error.GetColumnName());
+                throw new ServerException("QueryResult", error.GetMessage());
               }
 
               throw new SerializationException("QueryResult", error.ToDisplayString());
@@ -164,14 +164,14 @@ namespace SshTransport
             // offsets are parsed into it.
             this.PrepareRow(packet);
 
-            PacketParser.E(rowBuffer, packet, columnCount);
+            PacketParser.ReadRowOffsets(rowBuffer, packet, columnCount);
           }
           catch (PacketException ex)
           {
             SqlTextBuilder s = new SqlTextBuilder();
 
             s.eY(LocalizedMessages.FormatMessage("Invalid row packet.", new object[0]));
-            s.ed(CryptoWrapException.T(ex));
+            s.ed(CryptoWrapException.GetMessage(ex));
 
             throw new SerializationException("QueryResult", s.V());
           }
@@ -369,7 +369,7 @@ namespace SshTransport
       }
       catch (Exception e)
       {
-        throw new SerializationException("", CryptoWrapException.T(e));
+        throw new SerializationException("", CryptoWrapException.GetMessage(e));
       }
 
       return res;
@@ -420,7 +420,7 @@ namespace SshTransport
 
         if (count == 0)
         {
-          OkPacket ok = PacketParser.U(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
+          OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
 
           state = 1;
 
@@ -450,13 +450,13 @@ namespace SshTransport
         {
           state = 2;
 
-          ColumnDefinition error = new ColumnDefinition();
+          ErrorPacket error = new ErrorPacket();
           try
           {
-            error = PacketParser.T(new ByteArrayReader(packet), charsetMap.GetClientCharsetId(), charsetMap.GetClientEncoding());
-            if (error.GetColumnType() == 1053)
+            error = PacketParser.ReadErrorPacket(new ByteArrayReader(packet), charsetMap.GetServerCapabilities(), charsetMap.GetClientEncoding());
+            if (error.GetErrorCode() == 1053)
             {
-              throw new ServerException("QueryResult", error.GetColumnName());
+              throw new ServerException("QueryResult", error.GetMessage());
             }
           }
           catch (PacketException s)
@@ -527,11 +527,11 @@ namespace SshTransport
     /// <summary>
     /// Parameter columns come first, then result columns.
     /// </summary>
-    public void LoadColumnSets(int colCount, int paramCnt)
+    public void LoadColumnSets(int parameterCount, int columnCount)
     {
-      parameterColumns = ReadColumns(colCount);
+      parameterColumns = ReadColumns(parameterCount);
 
-      columns = ReadColumns(paramCnt);
+      columns = ReadColumns(columnCount);
 
       rowBuffer.ClearParameters();
     }
@@ -573,14 +573,14 @@ namespace SshTransport
       schema = column.schemaName;
 
       // When the catalog passes this check, the schema value is used as the catalog.
-      if (SecurityHelpers.mg(catalog))
+      if (SecurityHelpers.IsNullOrEmpty(catalog))
       {
         catalog = schema;
       }
 
       CharsetSettings charset = column.GetCharsetSettings();
 
-      int dataType = PacketParser.l(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
+      int dataType = PacketParser.GetDataType(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
 
       int size = column.columnLength, precision, scale = 0;
 
@@ -691,7 +691,7 @@ namespace SshTransport
       }
 
       ParameterCollection<string> properties = new ParameterCollection<string>();
-      string systemType = PacketParser.S(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
+      string systemType = PacketParser.GetSystemTypeName(column.columnType, column.columnLength, column.IsUnsigned(), column.IsBinary());
 
       properties.Add("SystemDataType");
       properties.Add(systemType);
@@ -754,7 +754,7 @@ namespace SshTransport
         case 1:
           byte[] res = new byte[data.Size];
 
-          ArrayUtil.O(row.NullBitmap, data.Offset, res, 0, data.Size);
+          ArrayUtil.Copy(row.NullBitmap, data.Offset, res, 0, data.Size);
 
           return res;
         case 17:
@@ -861,16 +861,16 @@ namespace SshTransport
         // hours=20, days=10.
         if (dot > 0 && dot < total_len - 1)
         {
-          s = Int32.Parse(PathHelpers.U(value, dot + 1));
-          m = Int32.Parse(PathHelpers.b(value, dot - 2, dot));
-          h = Int32.Parse(PathHelpers.b(value, dot - 5, dot - 3));
-          d = Int32.Parse(PathHelpers.b(value, 0, dot - 6));
+          s = Int32.Parse(PathHelpers.SubstringFrom(value, dot + 1));
+          m = Int32.Parse(PathHelpers.SubstringBetween(value, dot - 2, dot));
+          h = Int32.Parse(PathHelpers.SubstringBetween(value, dot - 5, dot - 3));
+          d = Int32.Parse(PathHelpers.SubstringBetween(value, 0, dot - 6));
         }
         else
         {
-          m = Int32.Parse(PathHelpers.U(value, total_len - 2));
-          h = Int32.Parse(PathHelpers.b(value, total_len - 5, total_len - 3));
-          d = Int32.Parse(PathHelpers.b(value, 0, total_len - 6));
+          m = Int32.Parse(PathHelpers.SubstringFrom(value, total_len - 2));
+          h = Int32.Parse(PathHelpers.SubstringBetween(value, total_len - 5, total_len - 3));
+          d = Int32.Parse(PathHelpers.SubstringBetween(value, 0, total_len - 6));
         }
 
         // A leading '-' also makes the parts negative when the day part parses as 0, for example
@@ -895,9 +895,9 @@ namespace SshTransport
       try
       {
         // Expects "yyyy-MM-dd" at fixed places: "2020-01-02" gives 2020, 1, 2.
-        int year = Int32.Parse(PathHelpers.b(value, 0, 4));
-        int m = Int32.Parse(PathHelpers.b(value, 5, 7));
-        int d = Int32.Parse(PathHelpers.b(value, 8, 10));
+        int year = Int32.Parse(PathHelpers.SubstringBetween(value, 0, 4));
+        int m = Int32.Parse(PathHelpers.SubstringBetween(value, 5, 7));
+        int d = Int32.Parse(PathHelpers.SubstringBetween(value, 8, 10));
 
         DateTimeHelper result = new DateTimeHelper(year, m, d);
 
@@ -932,7 +932,7 @@ namespace SshTransport
         {
           BinaryReaderBase reader = new ByteArrayReader(packet);
 
-          ColumnMetadata column = PacketParser.q(reader, encoding, false);
+          ColumnMetadata column = PacketParser.ReadColumnDefinition(reader, encoding, false);
 
           column.SetCharsetSettings(charsetMap.GetCharsetByCodePage(column.characterSet));
 
@@ -1025,7 +1025,7 @@ namespace SshTransport
       }
 
       // NULL counts as a zero date. A type with no zero value counts only when the value is NULL.
-      if (value != null && (zeroValue == null || !PathHelpers.E(value, zeroValue)))
+      if (value != null && (zeroValue == null || !PathHelpers.EqualsIgnoreCase(value, zeroValue)))
       {
         return false;
       }

@@ -290,7 +290,7 @@ namespace SshTransport
             }
         }
 
-        public static void WriteHandshakeResponse(string pluginName, byte[] seed, int serverCapabilities, int capabilities, int clientFlags, int maxPacketSize, string user, string password, string database, PacketWriter writer)
+        public static void WriteHandshakeResponse(string pluginName, byte[] seed, int seedLength, int capabilities, int clientFlags, int maxPacketSize, string user, string password, string database, PacketWriter writer)
         {
             // Without bit 524288, the native scramble is always used, whatever plugin name is
             // passed. With the bit set, an unknown name throws before anything is written.
@@ -344,7 +344,7 @@ namespace SshTransport
                 else
                     writer.WriteByte(0);
                 // The database name is written only when bit 8 is set and the name is non-empty.
-                if ((capabilities & 8) > 0 && !SecurityHelpers.IsNullOrEmpty(database))
+                if ((capabilities & (int)CapabilityFlags.ConnectWithDb) > 0 && !SecurityHelpers.IsNullOrEmpty(database))
                     writer.WriteNullTerminatedString(database, (CharsetSettings)null);
                 // The plugin name is appended last, and only when bit 524288 is set.
                 if ((capabilities & 524288) <= 0)

@@ -11,7 +11,7 @@ namespace SshTransport
 	{
         private int logLevel = 0;
 		private string logTarget = null;
-		internal LogSink2 sink;
+		internal LogFileSink sink;
 		private SqlTextBuilder targetText = new SqlTextBuilder();
 
 		public SqlLogger()
@@ -103,7 +103,7 @@ namespace SshTransport
 
 		public void Log(int level, string name, string messageTemplate, params string[] e)
 		{
-			string text = SecurityHelpers.iK(messageTemplate, e);
+			string text = SecurityHelpers.FormatTemplate(messageTemplate, e);
 			Log(level, name, text);
 		}
 
@@ -115,7 +115,7 @@ namespace SshTransport
 			else
 			{
 				string typeName = t.GetType().FullName;
-				Log(level, name, CryptoWrapException.T(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.Ri(t));
+				Log(level, name, CryptoWrapException.GetMessage(t) + "\r\n" + typeName + "\r\n" + SecurityHelpers.GetStackTrace(t));
 			}
 		}
 
@@ -148,7 +148,7 @@ namespace SshTransport
 			{
 				if (sink == null)
 				{
-					sink = LogSink2.P(targetText.V(), logLevel, logTarget);
+					sink = LogFileSink.P(targetText.V(), logLevel, logTarget);
 				}
 
 				if (sink != null)

@@ -50,7 +50,7 @@ namespace SshTransport
 				logger.Log(3, "SQL", sqlText);
 			}
 
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			if (packetLayer == null)
 			{
 				throw LocalizedMessages.CreateException("Execute", "The connection is not open.", new object[0]);
@@ -89,14 +89,14 @@ namespace SshTransport
 					}
 					else if (marker == 0xFF)
 					{
-						ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
-						if (error.GetColumnType() == 1053)
+						ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
+						if (error.GetErrorCode() == 1053)
 						{
-							throw new ServerException("Statement", error.GetColumnName());
+							throw new ServerException("Statement", error.GetMessage());
 						}
 						else
 						{
-							throw new SerializationException("Statement", error.GetColumnName());
+							throw new SerializationException("Statement", error.GetMessage());
 						}
 					}
 				}
@@ -123,7 +123,7 @@ namespace SshTransport
 			int numResults = request.O();
 
 			BinaryWriterBase anyPacket = request.l();
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			ResponsePackets buffer = packetLayer.SendRequest(anyPacket.ToArray(), true);
 
 			if (buffer == null)
@@ -132,7 +132,7 @@ namespace SshTransport
 			}
 
 			System.Text.Encoding encoding = connection.GetClientEncoding();
-			int charsetId = connection.GetClientCharsetId();
+			int serverCapabilities = connection.GetServerCapabilities();
 
 			for (int i = 0; i < numResults; i++)
 			{
@@ -144,13 +144,13 @@ namespace SshTransport
 				int marker = ProtocolHelper.ReadPacketMarker(response, response.Length);
 				if (marker == 0x00)
 				{
-					OkPacket ok = PacketParser.U(new ByteArrayReader(response), charsetId, encoding);
+					OkPacket ok = PacketParser.ReadOkPacket(new ByteArrayReader(response), serverCapabilities, encoding);
 					updateCount = ok.GetAffectedRows();
 				}
 				else if (marker == 0xFF)
 				{
-					ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), charsetId, encoding);
-					exception = new SerializationException("Statement", error.GetColumnName());
+					ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), serverCapabilities, encoding);
+					exception = new SerializationException("Statement", error.GetMessage());
 				}
 
 				request.K(updateCount, exception);
@@ -170,14 +170,14 @@ namespace SshTransport
 				logger.Log(3, "SQL", sqlText);
 			}
 
-			MySqlMessenger packetLayer = connection.GetConnectionSettings();
+			MySqlMessenger packetLayer = connection.GetMessenger();
 			if (packetLayer != null)
 			{
 				MemoryBinaryWriter buf = new MemoryBinaryWriter();
 
-				PacketParser.j(buf, EncodeIdentifiers(sqlText), connection.GetResultEncoding());
+				PacketParser.WritePrepare(buf, EncodeIdentifiers(sqlText), connection.GetResultEncoding());
 
-				byte[] packet = PacketParser.X(buf.ToArray(), 0);
+				byte[] packet = PacketParser.FramePacket(buf.ToArray(), 0);
 
 				ResponsePackets buffer = packetLayer.SendRequest(packet, true);
 				if (buffer == null)
@@ -187,18 +187,18 @@ namespace SshTransport
 
 				byte[] response = buffer.ReadNext(true);
 
-				int fieldCount = PacketParser.f(response);
+				int fieldCount = PacketParser.GetFieldCount(response);
 
 				if (fieldCount == 0x00)
 				{
-					EofPacket header = PacketParser.G(new ByteArrayReader(response));
-					result.SetPosition(header.GetSequenceId());
+					PrepareOkPacket header = PacketParser.ReadPrepareOkPacket(new ByteArrayReader(response));
+					result.SetPosition(header.GetStatementId());
 					result.Reset(connection, buffer);
-					result.LoadColumnSets((int)header.GetStatusFlags(), (int)header.GetWarningCount());
+					result.LoadColumnSets(header.GetParameterCount(), header.GetColumnCount());
 				}
 				else if (fieldCount == 0xFF)
 				{
-					ColumnDefinition error = PacketParser.T(new ByteArrayReader(response), connection.GetClientCharsetId(), connection.GetClientEncoding());
+					ErrorPacket error = PacketParser.ReadErrorPacket(new ByteArrayReader(response), connection.GetServerCapabilities(), connection.GetClientEncoding());
 					throw new SerializationException("Statement", error.ToDisplayString());
 				}
 			}
@@ -213,20 +213,20 @@ namespace SshTransport
 
 			try
 			{
-				MySqlMessenger packetLayer = connection.GetConnectionSettings();
+				MySqlMessenger packetLayer = connection.GetMessenger();
 				if (packetLayer != null)
 				{
 					BinaryWriterBase buf = new MemoryBinaryWriter();
 
-					PacketParser.O(buf, stmtId);
+					PacketParser.WriteCloseStatement(buf, stmtId);
 
-					byte[] packet = PacketParser.X(buf.ToArray(), 0);
+					byte[] packet = PacketParser.FramePacket(buf.ToArray(), 0);
 					packetLayer.SendRequest(packet, false);
 				}
 			}
 			catch (System.Exception ex)
 			{
-				throw LocalizedMessages.CreateException("Statement", "Failure closing statement. Statement id: {0}, error: {1}", new object[] { stmtId, SecurityHelpers.RK(ex) });
+				throw LocalizedMessages.CreateException("Statement", "Failure closing statement. Statement id: {0}, error: {1}", new object[] { stmtId, SecurityHelpers.GetMessage(ex) });
 			}
 		}
 
@@ -347,7 +347,7 @@ namespace SshTransport
 			int i;
 			char c;
 
-			if (SecurityHelpers.mg(_in))
+			if (SecurityHelpers.IsNullOrEmpty(_in))
 			{
 				return _in;
 			}
@@ -382,13 +382,13 @@ namespace SshTransport
 				_name = name;
 				if (_name.StartsWith("@"))
 				{
-					_name = PathHelpers.U(_name, 1);
+					_name = PathHelpers.SubstringFrom(_name, 1);
 				}
 
 				for (i = 0; i < parameters.U(); i++)
 				{
 					_param = parameters.Jh(i);
-					if (PathHelpers.E(_name, _param.GetName()))
+					if (PathHelpers.EqualsIgnoreCase(_name, _param.GetName()))
 					{
 						return _param;
 					}
@@ -404,7 +404,7 @@ namespace SshTransport
             try
             {
                 TextBuffer sb = new TextBuffer();
-                if (!SecurityHelpers.mg(_sql))
+                if (!SecurityHelpers.IsNullOrEmpty(_sql))
                 {
                     SqlTokenizer tokenizer = new SqlTokenizer(_sql);
                     int lastTokenEnd = 0;
@@ -415,7 +415,7 @@ namespace SshTransport
                         SqlToken token = tokenizer.NextToken();
                         if (token.Kind == TokenKind.Identifier && token.Value.IndexOf('`') > -1)
                         {
-                            sb.Ld(PathHelpers.b(_sql, lastTokenEnd, pos));
+                            sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, pos));
                             string name = token.Value.Replace("`", "``");
                             sb.Ld(" `").Ld(name).Ld("`");
                             lastTokenEnd = tokenizer.CurrentPosition();
@@ -424,7 +424,7 @@ namespace SshTransport
 
                     if (lastTokenEnd < _sql.Length)
                     {
-                        sb.Ld(PathHelpers.b(_sql, lastTokenEnd, _sql.Length));
+                        sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, _sql.Length));
                     }
                 }
 

@@ -151,12 +151,12 @@ namespace SshTransport {
 			caKey=key;
 			string[] algorithms=base.GetHostKeyAlgorithmArray();
 			PacketQueue list=new PacketQueue();
-			if(!ByteUtil.Gy(key)) {
+			if(!ByteUtil.IsNullOrEmpty(key)) {
 				list.Add("ssh-rsa-cert-v01@openssh.com");
 			}
 			for(int i=0;i<algorithms.Length;i++) {
 				string algorithm=algorithms[i];
-				if(!ByteUtil.JS(algorithm,"ssh-rsa-cert-v01@openssh.com")) {
+				if(!ByteUtil.EqualsIgnoreCase(algorithm,"ssh-rsa-cert-v01@openssh.com")) {
 					list.Add(algorithms[i]);
 				}
 			}
@@ -171,7 +171,7 @@ namespace SshTransport {
 		}
 		public string GetCompressionAlgorithms() {
 			string result;
-			if(ByteUtil.Gy(fingerprintHashAlgorithm)) {
+			if(ByteUtil.IsNullOrEmpty(fingerprintHashAlgorithm)) {
 				result=SshConstants.X?"SHA256":"MD5";
 			}
 			else {
@@ -209,8 +209,8 @@ namespace SshTransport {
 				}
 				catch(Exception ex) {
 					if(!to()) {
-						OnErrorMessage(SshException.b(ex),SshException.j(ex));
-						OnReconnectAttempt(SshException.b(ex),SshException.j(ex),
+						OnErrorMessage(SshException.GetCode(ex),SshException.GetMessage(ex));
+						OnReconnectAttempt(SshException.GetCode(ex),SshException.GetMessage(ex),
 							this.retryCount+1,remaining);
 					}
 					throw new SshException(ex);
@@ -222,7 +222,7 @@ namespace SshTransport {
 				return;
 			}
 			if(this.GetMaxRetryCount()<=0||this.retryCount<this.GetMaxRetryCount()) {
-				if(BufferCopy.r()<nextRetryTime) {
+				if(BufferCopy.UnixTimeMillis()<nextRetryTime) {
 					return;
 				}
 				try {
@@ -249,7 +249,7 @@ namespace SshTransport {
 								"MaxRetryCount reached.");
 						}
 					}
-					nextRetryTime=BufferCopy.r()+retryInterval*1000;
+					nextRetryTime=BufferCopy.UnixTimeMillis()+retryInterval*1000;
 					reconnecting=false;
 				}
 			}
@@ -264,7 +264,7 @@ namespace SshTransport {
 			}
 			if(!reconnecting&&reconnectEnabled&&this.GetAutoReconnect()>0) {
 				if(error!=(null)) {
-					OnErrorMessage(SshException.b(error),SshException.j(error));
+					OnErrorMessage(SshException.GetCode(error),SshException.GetMessage(error));
 					tm();
 				}
 				lock(dnx) {
@@ -363,7 +363,7 @@ namespace SshTransport {
 				allowRejectedSignature=option.P();
 			}
 			else if(option.H("UpdateTerminalSize")&&!option.H()) {
-				string[] parts=ByteUtil.JO(option.K(),",");
+				string[] parts=ByteUtil.SplitList(option.K(),",");
 				if(parts.Length==4) {
 					SendWindowChange(GetChannelById(parts[0]),(int)ByteUtil.z(parts[1]),
 						(int)ByteUtil.z(parts[2]),c(parts[3],"true")==0);
@@ -437,7 +437,7 @@ namespace SshTransport {
 						if(ex is SshException) {
 							throw new SshException(ex);
 						}
-						message="SSH connection failed: "+SshException.j(ex);
+						message="SSH connection failed: "+SshException.GetMessage(ex);
 						throw new SshException(ex,1036,message);
 					}
 				}
@@ -464,7 +464,7 @@ namespace SshTransport {
 			SetConnected(false);
 		}
 		public string ExecuteAndGetOutput(string remoteHost,int remotePort,string originAddress,int originPort) {
-			SshChannel2 channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
+			SshSessionChannel channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
 			string channelId=string.Concat((object)channel.GetLocalId());
 			return channelId;
 		}
@@ -531,7 +531,7 @@ namespace SshTransport {
 				Log("Sending Diffie-Hellman key exchange initialization "+
 					"request.");
 				packet=SshTransportBase.CreatePacket(30);
-				packet.YE(GetDhE().P());
+				packet.WriteBinaryString(GetDhE().P());
 				SendPacketEx(packet,true);
 			}
 		}
@@ -540,9 +540,9 @@ namespace SshTransport {
 				"Sending Diffie-Hellman Group key exchange "+
 				"initialization request.");
 			SshPacket packet=SshTransportBase.CreatePacket(34);
-			packet.JK(1024);
-			packet.JK(DhPreferredGroupSize);
-			packet.JK(8192);
+			packet.WriteUInt32(1024);
+			packet.WriteUInt32(DhPreferredGroupSize);
+			packet.WriteUInt32(8192);
 			SendPacketEx(packet,true);
 		}
 		protected internal void SendEcdhInit() {
@@ -564,16 +564,16 @@ namespace SshTransport {
 				}
 				base.EcdsaKey=curve.xM(true);
 				DhE=new BigNumber(base.EcdsaKey.K(false));
-				packet.YE(DhE.P());
+				packet.WriteBinaryString(DhE.P());
 				SendPacketEx(packet,true);
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
-				throw new SshException(1038,SshException.j(ex));
+				throw new SshException(1038,SshException.GetMessage(ex));
 			}
 		}
 		protected internal void HandleDhGroupReply(SshPacket packet) {
-			DhPrime=new BigNumber(1,packet.xr());
-			DhGenerator=new BigNumber(1,packet.xr());
+			DhPrime=new BigNumber(1,packet.ReadBinaryString());
+			DhGenerator=new BigNumber(1,packet.ReadBinaryString());
 			int primeBits=DhPrime.K();
 			try {
 				if(KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroupExchangeSha256)) {
@@ -585,7 +585,7 @@ namespace SshTransport {
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
 				string message="Cannot set diffie-hellman group: "+
-					SshException.j(ex);
+					SshException.GetMessage(ex);
 				throw new SshException(1034,message);
 			}
 			SetDhPrivateKey(new BigNumber(CryptoUtil.ME(primeBits/8)));
@@ -593,23 +593,23 @@ namespace SshTransport {
 				"Server selected safe prime with order of "+
 				primeBits+" bits.");
 			packet=SshTransportBase.CreatePacket(32);
-			packet.YE(DhE.P());
+			packet.WriteBinaryString(DhE.P());
 			SendPacketEx(packet,true);
 		}
 		protected internal void VerifyDhReply(SshPacket packet) {
 			Log("Verifying server's Diffie-Hellman key exchange response.");
-			byte[] hostKeyBlob=packet.xr();
+			byte[] hostKeyBlob=packet.ReadBinaryString();
 			SetServerHostKeyBlob(hostKeyBlob);
 			byte[] caKeyBlob=SshConstants.k;
 			bool certValid=false;
 			string certSubject="";
 			string certIssuer="";
 			HostKey hostKey=null;
-			if(ByteUtil.JS(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
+			if(ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm,"ssh-rsa-cert-v01@openssh.com")) {
 				System.Collections.Hashtable certInfo=ParseSignedHostKey(hostKeyBlob);
-				hostKey=new HostKey(10,(byte[])CollectionUtil.i(certInfo,"HostKey"),"","");
-				caKeyBlob=(byte[])CollectionUtil.i(certInfo,"CAKey");
-				certValid=ByteUtil.JS("true",(string)CollectionUtil.i(certInfo,"Result"));
+				hostKey=new HostKey(10,(byte[])CollectionUtil.Get(certInfo,"HostKey"),"","");
+				caKeyBlob=(byte[])CollectionUtil.Get(certInfo,"CAKey");
+				certValid=ByteUtil.EqualsIgnoreCase("true",(string)CollectionUtil.Get(certInfo,"Result"));
 			}
 			else if(SshTransportBase.IsX509Algorithm(ServerHostKeyAlgorithm)) {
 				hostKey=new HostKey(hostKeyBlob);
@@ -625,8 +625,8 @@ namespace SshTransport {
 				acceptedHolder[0]=acceptAnyServerCert;
 				bool[] accepted=acceptedHolder;
 				if(knownHostKey!=(null)) {
-					nKg knownKey=knownHostKey.rD();
-					nKg receivedKey=serverHostKey.rD();
+					PublicKeyMaterial knownKey=knownHostKey.GetPublicKey();
+					PublicKeyMaterial receivedKey=serverHostKey.GetPublicKey();
 					if(knownKey!=null&&receivedKey!=null) {
 						accepted[0]=knownKey.Equals(receivedKey);
 					}
@@ -636,11 +636,11 @@ namespace SshTransport {
 					string[] fingerprints=ByteUtil.f(acceptedFingerprints,",",true,false);
 					for(int i=0;fingerprints!=null&&
 							i<fingerprints.Length;i++) {
-						accepted[0]|=ByteUtil.JS(fingerprint,fingerprints[i]);
+						accepted[0]|=ByteUtil.EqualsIgnoreCase(fingerprint,fingerprints[i]);
 					}
 				}
 				if(!accepted[0]) {
-					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.Gy(caKey)) {
+					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.IsNullOrEmpty(caKey)) {
 						if(ByteUtil.q(caKeyBlob,ParsePublicKey(caKey,null))) {
 							accepted[0]=true;
 						}
@@ -654,8 +654,8 @@ namespace SshTransport {
 			}
 			else {
 				Log("Verifying that server's host key matches original.");
-				nKg currentKey=hostKey.rD();
-				nKg originalKey=serverHostKey.rD();
+				PublicKeyMaterial currentKey=hostKey.GetPublicKey();
+				PublicKeyMaterial originalKey=serverHostKey.GetPublicKey();
 				bool matches=false;
 				if(currentKey!=null&&originalKey!=null) {
 					matches=currentKey.Equals(originalKey);
@@ -668,8 +668,8 @@ namespace SshTransport {
 				}
 				Log("Verified server's host key matched original.");
 			}
-			ProcessDhReply(new BigNumber(1,packet.xr()));
-			byte[] signature=packet.xr();
+			ProcessDhReply(new BigNumber(1,packet.ReadBinaryString()));
+			byte[] signature=packet.ReadBinaryString();
 			ComputeExchangeHash();
 			string signatureAlgorithm=
 				ServerHostKeyAlgorithm.Equals("ssh-rsa-cert-v01@openssh.com")?
@@ -704,40 +704,40 @@ namespace SshTransport {
 			string[] algorithms=ByteUtil.f(list,",",true,true);
 			for(int i=0;i<algorithms.Length;i++) {
 				string algorithm=algorithms[i].Trim();
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-rsa"))&&this.GetHostKeyType()==1) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-rsa"))&&this.GetHostKeyType()==1) {
 					return "ssh-rsa";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-dss"))&&this.GetHostKeyType()==2) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-dss"))&&this.GetHostKeyType()==2) {
 					return "ssh-dss";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp256")||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp384")||
-						ByteUtil.JS(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp256")||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp384")||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ecdsa-sha2-nistp521"))&&this.GetHostKeyType()==3) {
 					byte[] keyBlob=GetHostKeyBlob();
 					SshPacket keyPacket=new SshPacket(keyBlob);
-					return keyPacket.xy();
+					return keyPacket.ReadString();
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-ed448"))&&this.GetHostKeyType()==4) {
 					return "ssh-ed448";
 				}
-				if((ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)||
-						ByteUtil.JS(algorithm,"ssh-ed25519"))&&this.GetHostKeyType()==4) {
+				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
+						ByteUtil.EqualsIgnoreCase(algorithm,"ssh-ed25519"))&&this.GetHostKeyType()==4) {
 					return "ssh-ed25519";
 				}
-				if(ByteUtil.JS(algorithm,"x509v3-sign-rsa")&&this.GetHostKeyType()==1&&
+				if(ByteUtil.EqualsIgnoreCase(algorithm,"x509v3-sign-rsa")&&this.GetHostKeyType()==1&&
 						!GetCertificate().re()) {
 					return "x509v3-sign-rsa";
 				}
-				if(ByteUtil.JS(algorithm,"x509v3-sign-dss")&&this.GetHostKeyType()==2&&
+				if(ByteUtil.EqualsIgnoreCase(algorithm,"x509v3-sign-dss")&&this.GetHostKeyType()==2&&
 						!GetCertificate().re()) {
 					return "x509v3-sign-dss";
 				}
 			}
-			if(ByteUtil.Gy(this.pubKeyAuthSigAlgorithms)) {
+			if(ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)) {
 				string message="Can not find a valid client signing algorithm.";
 				throw new SshException(1032,message);
 			}
@@ -759,15 +759,15 @@ namespace SshTransport {
 				request.X("none","US-ASCII");
 			}
 			else {
-				request.Yn("");
-				request.Jn(false);
+				request.WriteString("");
+				request.WriteBoolean(false);
 			}
 			Log("Requesting user's authentication mechanism list from "+
 				"SSH host.");
 			SshPacket reply=this.SendAndAwaitReply(request,new byte[]{52,51});
 			string methods="";
 			if(SshTransportBase.GetMessageType(reply)!=52) {
-				methods=reply.xy();
+				methods=reply.ReadString();
 			}
 			bool[] attempted=new bool[7];
 			attempted[0]=true;
@@ -799,7 +799,7 @@ namespace SshTransport {
 			string message;
 			bool partialSuccess;
 			while(SshTransportBase.GetMessageType(reply)!=52) {
-				methodList=ByteUtil.JO(methods,",");
+				methodList=ByteUtil.SplitList(methods,",");
 				methodName="Anonymous";
 				request=SshTransportBase.CreatePacket(50);
 				request.X(userName,"UTF-8");
@@ -813,7 +813,7 @@ namespace SshTransport {
 							this.BytesToString(reply.O());
 						NotifyAuthMethods(prompt);
 						request=new SshPacket();
-						request.JK(0);
+						request.WriteUInt32(0);
 						request.JE(0);
 						request.r(this.StringToBytes(prompt[0]));
 						reply=this.SendAndAwaitReply(request,SshConstants.k);
@@ -826,7 +826,7 @@ namespace SshTransport {
 					Log("Attempting public key authentication.");
 					publicKey=SshConstants.k;
 					keyAlgorithm="";
-					if(!ByteUtil.Gy(signedCert)) {
+					if(!ByteUtil.IsNullOrEmpty(signedCert)) {
 						certAlgorithm=new string[1];
 						publicKey=ParsePublicKey(signedCert,certAlgorithm);
 						keyAlgorithm=certAlgorithm[0];
@@ -841,20 +841,20 @@ namespace SshTransport {
 						publicKey=base.GetHostKeyForAlgorithm(keyAlgorithm);
 					}
 					request.X("publickey","US-ASCII");
-					request.Jn(false);
-					request.Yn(keyAlgorithm);
-					request.YE(publicKey);
+					request.WriteBoolean(false);
+					request.WriteString(keyAlgorithm);
+					request.WriteBinaryString(publicKey);
 					reply=this.SendAndAwaitReply(request,new byte[]{60,51,52});
 					if(SshTransportBase.GetMessageType(reply)==60) {
 						request=SshTransportBase.CreatePacket(50);
 						request.X(userName,"UTF-8");
 						request.X(serviceName,"US-ASCII");
 						request.X("publickey","US-ASCII");
-						request.Jn(true);
-						request.Yn(keyAlgorithm);
-						request.YE(publicKey);
+						request.WriteBoolean(true);
+						request.WriteString(keyAlgorithm);
+						request.WriteBinaryString(publicKey);
 						signedData=new SshPacket();
-						signedData.YE(GetSessionId());
+						signedData.WriteBinaryString(GetSessionId());
 						signedData.r(request.S(5));
 						SignData(request,signedData.O(),
 							keyAlgorithm);
@@ -876,18 +876,18 @@ namespace SshTransport {
 					kerberos=new KerberosAuthenticator();
 					try {
 						mechanisms=AlgorithmNames.GetGssMechanisms(GetGssapiMechanism());
-						request.JK(mechanisms.Length);
+						request.WriteUInt32(mechanisms.Length);
 						for(i=0;i<mechanisms.Length;i++) {
 							oidBuffer=new SshDataBuffer();
 							oidBuffer.qM(mechanisms[i]);
-							request.YE(oidBuffer.pA());
+							request.WriteBinaryString(oidBuffer.pA());
 						}
 						reply=this.SendAndAwaitReply(request,new byte[]{60,51});
 						if(SshTransportBase.GetMessageType(reply)==60) {
 							isKerberos=true;
 							realm=kerberosRealm;
 							kerberos.SetProtocol(
-								AlgorithmNames.GetGssMechanismFromOid(reply.xr()));
+								AlgorithmNames.GetGssMechanismFromOid(reply.ReadBinaryString()));
 							isKerberos=kerberos.IsKerberos();
 							hasPassword=GetHostKeyAlgorithms()!=(null)&&GetHostKeyAlgorithms().Length>0;
 							if(isKerberos&&(realm==null||
@@ -923,11 +923,11 @@ namespace SshTransport {
 									"'"+servicePrincipal+"'.");
 							}
 							micData=new SshPacket();
-							micData.YE(GetSessionId());
+							micData.WriteBinaryString(GetSessionId());
 							micData.Jf(50);
 							micData.X(userName,"UTF-8");
 							micData.X(serviceName,"US-ASCII");
-							micData.Yn("gssapi-with-mic");
+							micData.WriteString("gssapi-with-mic");
 							kerberos.AcquireCredentials(servicePrincipal,false);
 							serverToken=(null);
 							clientToken=(null);
@@ -941,7 +941,7 @@ namespace SshTransport {
 									servicePrincipal,kerberosDelegation,false,serverToken,out clientToken);
 								if(continueNeeded) {
 									request=SshTransportBase.CreatePacket(61);
-									request.YE(clientToken);
+									request.WriteBinaryString(clientToken);
 									reply=this.SendAndAwaitReply(request,new byte[]{61,51});
 									if(SshTransportBase.GetMessageType(reply)!=61) {
 										Log(
@@ -950,12 +950,12 @@ namespace SshTransport {
 											"response");
 										break;
 									}
-									serverToken=reply.xr();
+									serverToken=reply.ReadBinaryString();
 								}
 							}
 							if(clientToken!=(null)&&clientToken.Length>0) {
 								request=SshTransportBase.CreatePacket(61);
-								request.YE(clientToken);
+								request.WriteBinaryString(clientToken);
 								SendPacket(request);
 							}
 							Log(
@@ -964,7 +964,7 @@ namespace SshTransport {
 							Log("Signing GSSAPI MIC packet.");
 							mic=kerberos.SignData(micData.O());
 							request=SshTransportBase.CreatePacket(66);
-							request.YE(mic);
+							request.WriteBinaryString(mic);
 							reply=this.SendAndAwaitReply(request,new byte[]{52,51,64});
 						}
 					}
@@ -981,7 +981,7 @@ namespace SshTransport {
 					Log(
 						"Attempting password authentication.");
 					request.X("password","US-ASCII");
-					request.Jn(false);
+					request.WriteBoolean(false);
 					request.X(password,"UTF-8");
 					reply=this.SendAndAwaitReply(request,new byte[]{52,51,60});
 					if(SshTransportBase.GetMessageType(reply)==60) {
@@ -1000,7 +1000,7 @@ namespace SshTransport {
 						request.X(userName,"UTF-8");
 						request.X(serviceName,"US-ASCII");
 						request.X("password","US-ASCII");
-						request.Jn(true);
+						request.WriteBoolean(true);
 						request.X(password,"UTF-8");
 						request.X(newPassword[0],"UTF-8");
 						reply=this.SendAndAwaitReply(
@@ -1020,29 +1020,29 @@ namespace SshTransport {
 						"Attempting keyboard-interactive "+
 						"authentication.");
 					request.X("keyboard-interactive","US-ASCII");
-					request.Yn("");
-					request.Yn("");
+					request.WriteString("");
+					request.WriteString("");
 					reply=this.SendAndAwaitReply(request,
 						new byte[]{52,60,51});
 					while(SshTransportBase.GetMessageType(reply)==60) {
-						name=reply.xy();
-						instruction=reply.xy();
-						reply.xy();
-						promptCount=reply.xi();
+						name=reply.ReadString();
+						instruction=reply.ReadString();
+						reply.ReadString();
+						promptCount=reply.ReadUInt32();
 						response=new string[1];
 						response[0]="";
 						request=SshTransportBase.CreatePacket(61);
-						request.JK(promptCount);
+						request.WriteUInt32(promptCount);
 						if(promptCount==0) {
 							PromptUser(name,instruction,
 								"",response,false);
 						}
 						else {
 							for(i=0;i<promptCount;i++) {
-								promptText=reply.xy();
+								promptText=reply.ReadString();
 								echo=
 									reply.E();
-								if(ndX.K(
+								if(WildcardMatcher.Matches(
 										promptText.ToLower().Trim(),
 										passwordPrompt.ToLower())) {
 									response[0]=password;
@@ -1052,7 +1052,7 @@ namespace SshTransport {
 								if(response[0]==(null)) {
 									response[0]="";
 								}
-								request.Yn(response[0]);
+								request.WriteString(response[0]);
 								response[0]="";
 							}
 						}
@@ -1071,7 +1071,7 @@ namespace SshTransport {
 					throw new SshException(1032,message);
 				}
 				if(SshTransportBase.GetMessageType(reply)==51) {
-					methods=reply.xy();
+					methods=reply.ReadString();
 					partialSuccess=reply.E();
 					if(!partialSuccess) {
 						message=
@@ -1093,19 +1093,19 @@ namespace SshTransport {
 				"\""+serviceName+"\".");
 			ServiceAccepted=true;
 		}
-		protected internal void SendWindowChange(SshChannel2 channel,int width,int height,bool inPixels) {
+		protected internal void SendWindowChange(SshSessionChannel channel,int width,int height,bool inPixels) {
 			int channelId=channel.GetLocalId();
 			Log(
 				"Attempting to update terminal size "+
 				"for channel ["+channelId+"].");
 			SshPacket packet=SshTransportBase.CreatePacket(98);
-			packet.JK(channel.GetRemoteId());
-			packet.Yn("window-change");
-			packet.Jn(false);
-			packet.JK(inPixels?0:width);
-			packet.JK(inPixels?0:height);
-			packet.JK(inPixels?width:0);
-			packet.JK(inPixels?height:0);
+			packet.WriteUInt32(channel.GetRemoteId());
+			packet.WriteString("window-change");
+			packet.WriteBoolean(false);
+			packet.WriteUInt32(inPixels?0:width);
+			packet.WriteUInt32(inPixels?0:height);
+			packet.WriteUInt32(inPixels?width:0);
+			packet.WriteUInt32(inPixels?height:0);
 			SendPacket(packet);
 			Log(
 				"Successfully update terminal size for "+
@@ -1120,14 +1120,14 @@ namespace SshTransport {
 				case 53:
 					Log(
 						"Userauth banner: "+
-						packet.YK("UTF-8"));
+						packet.ReadString("UTF-8"));
 					break;
 				case 64:
 					message="("+
-						packet.xi()+
+						packet.ReadUInt32()+
 						"."+
-						packet.xi()+") "+
-						packet.YK("UTF-8");
+						packet.ReadUInt32()+") "+
+						packet.ReadString("UTF-8");
 					OnErrorMessage(1032,message);
 					break;
 				default:
@@ -1138,7 +1138,7 @@ namespace SshTransport {
 		protected internal byte[] ParsePublicKey(string keyText,string[] algorithm) {
 			string[] parts;
 			try {
-				if(ByteUtil.Gy(keyText)) {
+				if(ByteUtil.IsNullOrEmpty(keyText)) {
 					return SshConstants.k;
 				}
 				parts=ByteUtil.f(keyText," ",true,false);
@@ -1154,14 +1154,14 @@ namespace SshTransport {
 			return SshConstants.k;
 		}
 		private string FormatUnixTime(long seconds) {
-			nty time=new nty("19700101000000+00:00").A((int)seconds);
+			TimeStamp time=new TimeStamp("19700101000000+00:00").A((int)seconds);
 			string text=time.X("yyyy-MM-dd HH:mm:ss");
 			return text;
 		}
 		private bool PrincipalsContain(byte[] principals,string host) {
 			SshPacket names=new SshPacket(principals);
 			while(host!=null&&names.r()>0) {
-				if(string.Equals(names.xy(),host,StringComparison.OrdinalIgnoreCase)) {
+				if(string.Equals(names.ReadString(),host,StringComparison.OrdinalIgnoreCase)) {
 					return true;
 				}
 			}
@@ -1170,29 +1170,29 @@ namespace SshTransport {
 		protected internal System.Collections.Hashtable ParseSignedHostKey(byte[] certBlob) {
 			System.Collections.Hashtable result=
 				new System.Collections.Hashtable();
-			CollectionUtil.n(result,"HostKey",certBlob);
-			CollectionUtil.n(result,"CAKey",SshConstants.k);
-			CollectionUtil.n(result,"Result","True");
+			CollectionUtil.Put(result,"HostKey",certBlob);
+			CollectionUtil.Put(result,"CAKey",SshConstants.k);
+			CollectionUtil.Put(result,"Result","True");
 			try {
 				SshPacket reader=new SshPacket(certBlob);
-				string certType=reader.xy();
-				byte[] nonce=reader.xr();
-				byte[] exponent=reader.xr();
-				byte[] modulus=reader.xr();
-				byte[] serial=reader.Yb(8);
-				int certKind=reader.xi();
-				string keyId=reader.xy();
-				byte[] principals=reader.xr();
-				long validAfter=reader.xT();
-				long validBefore=reader.xT();
-				byte[] criticalOptions=reader.xr();
-				byte[] extensions=reader.xr();
-				byte[] reserved=reader.xr();
-				byte[] signatureKey=reader.xr();
+				string certType=reader.ReadString();
+				byte[] nonce=reader.ReadBinaryString();
+				byte[] exponent=reader.ReadBinaryString();
+				byte[] modulus=reader.ReadBinaryString();
+				byte[] serial=reader.ReadBytes(8);
+				int certKind=reader.ReadUInt32();
+				string keyId=reader.ReadString();
+				byte[] principals=reader.ReadBinaryString();
+				long validAfter=reader.ReadUInt64();
+				long validBefore=reader.ReadUInt64();
+				byte[] criticalOptions=reader.ReadBinaryString();
+				byte[] extensions=reader.ReadBinaryString();
+				byte[] reserved=reader.ReadBinaryString();
+				byte[] signatureKey=reader.ReadBinaryString();
 				SshPacket keyReader=new SshPacket(signatureKey);
-				string caKeyType=keyReader.xy();
-				byte[] caExponent=keyReader.xr();
-				byte[] caModulus=keyReader.xr();
+				string caKeyType=keyReader.ReadString();
+				byte[] caExponent=keyReader.ReadBinaryString();
+				byte[] caModulus=keyReader.ReadBinaryString();
 				long now=ByteUtil.G();
 				if(now<validAfter||now>validBefore) {
 					object[] parts=new object[5];
@@ -1202,47 +1202,47 @@ namespace SshTransport {
 					parts[3]=FormatUnixTime(validBefore);
 					parts[4]=").";
 					Log(string.Concat(parts));
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else if(certKind!=2) {
 					Log("The server host key certificate is not a host certificate.");
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else if(principals.Length>0&&!PrincipalsContain(principals,GetConnectionString())) {
 					Log("The server host key certificate is not valid for this host.");
-					CollectionUtil.n(result,"Result","False");
+					CollectionUtil.Put(result,"Result","False");
 				}
 				else {
 					int signedLength=reader.i();
 					reader.y();
-					byte[] signedBytes=reader.Yb(signedLength);
-					byte[] signatureBlob=reader.xr();
+					byte[] signedBytes=reader.ReadBytes(signedLength);
+					byte[] signatureBlob=reader.ReadBinaryString();
 					keyReader=new SshPacket(signatureBlob);
-					string signatureType=keyReader.xy();
-					byte[] signature=keyReader.xr();
-					string hashName=ByteUtil.JS(signatureType,"rsa-sha2-512")?"SHA512":
-						ByteUtil.JS(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
+					string signatureType=keyReader.ReadString();
+					byte[] signature=keyReader.ReadBinaryString();
+					string hashName=ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-512")?"SHA512":
+						ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
 					if(!CryptoUtil.S(
 							(object)new System.Security.Cryptography.
 							RSAParameters() {
 								Exponent=caExponent,Modulus=caModulus
 							},signature,signedBytes,hashName)) {
 						Log("Failed to verify signed host key.");
-						CollectionUtil.n(result,"Result","False");
+						CollectionUtil.Put(result,"Result","False");
 					}
 				}
 				SshPacket hostKeyPacket=new SshPacket();
-				hostKeyPacket.Yn("ssh-rsa");
-				hostKeyPacket.YE(exponent);
-				hostKeyPacket.YE(modulus);
-				CollectionUtil.n(result,"HostKey",hostKeyPacket.O());
-				CollectionUtil.n(result,"CAKey",signatureKey);
+				hostKeyPacket.WriteString("ssh-rsa");
+				hostKeyPacket.WriteBinaryString(exponent);
+				hostKeyPacket.WriteBinaryString(modulus);
+				CollectionUtil.Put(result,"HostKey",hostKeyPacket.O());
+				CollectionUtil.Put(result,"CAKey",signatureKey);
 			}
 			catch(Exception ex) {
 				Log(
 					"Failed to parse signed host key: "+
-					SshException.j(ex));
-				CollectionUtil.n(result,"Result","False");
+					SshException.GetMessage(ex));
+				CollectionUtil.Put(result,"Result","False");
 			}
 			return result;
 		}
@@ -1314,7 +1314,7 @@ namespace SshTransport {
 			}
 			ServiceAccepted=false;
 			System.Collections.Hashtable channels=GetChannels();
-			System.Collections.IEnumerator keys=CollectionUtil.G(channels);
+			System.Collections.IEnumerator keys=CollectionUtil.GetKeys(channels);
 			while(keys.MoveNext()) {
 				channels.Remove((string)keys.Current);
 			}
@@ -1324,39 +1324,39 @@ namespace SshTransport {
 				eventSink.uB(code,message);
 			}
 		}
-		protected internal override void OnChannelOpened(SshChannel2 channel) {
+		protected internal override void OnChannelOpened(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.ag(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelClosed(SshChannel2 channel) {
+		protected internal override void OnChannelClosed(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.aW(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelEof(SshChannel2 channel) {
+		protected internal override void OnChannelEof(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.ax(string.Concat((object)channel.GetLocalId()));
 			}
 		}
-		protected internal override void OnChannelData(SshChannel2 channel,SshPacket packet) {
+		protected internal override void OnChannelData(SshSessionChannel channel,SshPacket packet) {
 			if(eventSink!=(null)) {
-				eventSink.ua(channel.GetChannelArgs(),packet.xr());
+				eventSink.ua(channel.GetChannelArgs(),packet.ReadBinaryString());
 			}
 		}
 		protected internal override void HandleChannelRequest(
-			SshChannel2 channel,string requestType,SshPacket packet,bool[] handled) {
+			SshSessionChannel channel,string requestType,SshPacket packet,bool[] handled) {
 			if(eventSink!=(null)) {
 				eventSink.Ys(channel.GetChannelArgs(),requestType,packet.O(),handled);
 			}
 		}
 		protected internal override void HandleUnknownRequest(
-			SshChannel2 channel,string requestType,SshPacket packet) {
+			SshSessionChannel channel,string requestType,SshPacket packet) {
 			if(eventSink!=(null)) {
 				eventSink.vM(channel.GetChannelArgs(),requestType,packet.O());
 			}
 		}
-		protected internal override void OnChannelWritable(SshChannel2 channel) {
+		protected internal override void OnChannelWritable(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
 				eventSink.aM(channel.GetChannelArgs());
 			}

@@ -21,12 +21,12 @@ namespace SshTransport
 		protected internal abstract void OnNewKeysSent();
 		protected internal abstract void OnNewKeysReceived();
 		protected internal abstract string NegotiateAlgorithm(string[] local, string[] remote);
-		protected internal abstract void OnChannelClosed(SshChannel2 channel);
-		protected internal abstract void OnChannelData(SshChannel2 channel, SshPacket packet);
+		protected internal abstract void OnChannelClosed(SshSessionChannel channel);
+		protected internal abstract void OnChannelData(SshSessionChannel channel, SshPacket packet);
 		protected internal abstract void AllowChannelOpen(string channelId, string channelType, byte[] data, bool[] accept);
-		protected internal abstract void OnChannelOpened(SshChannel2 channel);
-		protected internal abstract void HandleChannelRequest(SshChannel2 channel, string request, SshPacket packet, bool[] success);
-		protected internal abstract void HandleUnknownRequest(SshChannel2 channel, string request, SshPacket packet);
+		protected internal abstract void OnChannelOpened(SshSessionChannel channel);
+		protected internal abstract void HandleChannelRequest(SshSessionChannel channel, string request, SshPacket packet, bool[] success);
+		protected internal abstract void HandleUnknownRequest(SshSessionChannel channel, string request, SshPacket packet);
 		protected internal abstract void Log(string message);
 
 		/// <summary>
@@ -37,7 +37,7 @@ namespace SshTransport
 			string[] parts = ByteUtil.b(patterns, ",", true);
 			for (int index = 0; index < parts.Length; index++)
 			{
-				if (ndX.K(value, parts[index]))
+				if (WildcardMatcher.Matches(value, parts[index]))
 				{
 					return true;
 				}
@@ -527,7 +527,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetCertificate(HostKey value)
 		{
-			bool valid = value == null || value.rU();
+			bool valid = value == null || value.HasPrivateKey();
 			if (!valid)
 			{
 				throw new SshException(223, "SSHCert must have a private key.");
@@ -586,13 +586,13 @@ namespace SshTransport
 				System.Threading.Monitor.Enter(monitor = dnx);
 				try
 				{
-					System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
-					SshChannel2 channel;
+					System.Collections.IEnumerator keys = CollectionUtil.GetKeys(Channels);
+					SshSessionChannel channel;
 					PacketQueue idleChannels = new PacketQueue();
-					long now = BufferCopy.r();
+					long now = BufferCopy.UnixTimeMillis();
 					while (keys.MoveNext())
 					{
-						channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 						if (channel != null && channel.GetChannelFlags() > 0 && channel.GetByteCounter() > 0 && now > channel.GetByteCounter())
 						{
 							// enqueue the channel to be closed
@@ -605,7 +605,7 @@ namespace SshTransport
 					{
 						try
 						{
-							this.CloseChannel((SshChannel2) idleChannels.y(index));
+							this.CloseChannel((SshSessionChannel) idleChannels.y(index));
 						}
 						catch (SshException error)
 						{
@@ -624,11 +624,11 @@ namespace SshTransport
 		// sends a keep-alive request if one is due
 		private void SendKeepAliveIfDue()
 		{
-			if (sendingKeepAlive || !(BufferCopy.r() > keepAliveDeadline))
+			if (sendingKeepAlive || !(BufferCopy.UnixTimeMillis() > keepAliveDeadline))
 			{
 				return;
 			}
-			keepAliveDeadline = BufferCopy.r() + GetKeepAliveInterval() * 1000;
+			keepAliveDeadline = BufferCopy.UnixTimeMillis() + GetKeepAliveInterval() * 1000;
 			sendingKeepAlive = true;
 			keepAliveCount++;
 
@@ -643,14 +643,14 @@ namespace SshTransport
 				{
 					// send the keep-alive request
 					SshPacket packet = CreatePacket(80);
-					packet.Yn("keepalive@openssh.com");
-					packet.Jn(true);
+					packet.WriteString("keepalive@openssh.com");
+					packet.WriteBoolean(true);
 					SendPacket(packet);
 				}
 			}
 			catch (Exception error)
 			{
-				Jx(SshException.b(error), SshException.j(error));
+				Jx(SshException.GetCode(error), SshException.GetMessage(error));
 			}
 			finally
 			{
@@ -849,7 +849,7 @@ namespace SshTransport
 				}
 				ignoreInvalidPackets = option.P();
 			}
-			else if (option.H("RecordLength") && !ByteUtil.Gy(option.U()))
+			else if (option.H("RecordLength") && !ByteUtil.IsNullOrEmpty(option.U()))
 			{
 				if (option.H())
 				{
@@ -889,7 +889,7 @@ namespace SshTransport
 				}
 				defaultChannelIdleTimeout = option.G();
 			}
-			else if (option.H("AcceptData") && !ByteUtil.Gy(option.U()))
+			else if (option.H("AcceptData") && !ByteUtil.IsNullOrEmpty(option.U()))
 			{
 				if (option.H())
 				{
@@ -917,7 +917,7 @@ namespace SshTransport
 		/// </summary>
 		public void SendChannelMessage(String channelId, byte[] data)
 		{
-			SshChannel2 channel = GetChannelById(channelId);
+			SshSessionChannel channel = GetChannelById(channelId);
 			bool blocking = T() <= 0;
 			if (!blocking)
 			{
@@ -961,7 +961,7 @@ namespace SshTransport
 		public static SshPacket CreatePacket(byte messageType)
 		{
 			SshPacket packet = new SshPacket();
-			packet.JK(0);
+			packet.WriteUInt32(0);
 			packet.JE(0);
 			packet.Jf(messageType);
 			SshPacket retVal = packet;
@@ -1056,7 +1056,7 @@ namespace SshTransport
 					compressedLength = 0;
 					if (!compressorInitialized)
 					{
-						BufferCopy.i(ZlibHeader, 0, compressBuffer, 0, ZlibHeader.Length);
+						BufferCopy.Copy(ZlibHeader, 0, compressBuffer, 0, ZlibHeader.Length);
 						compressedLength += ZlibHeader.Length;
 						compressorInitialized = true;
 					}
@@ -1080,14 +1080,14 @@ namespace SshTransport
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
-						BufferCopy.i(compressBuffer, 0, output, 5, payloadLength - 5);
+						BufferCopy.Copy(compressBuffer, 0, output, 5, payloadLength - 5);
 					}
 					else
 					{
 						packet.O(5, payloadLength - 5, output, 5);
 					}
 					CryptoUtil.U(output, totalLength - paddingLength - 16, paddingLength);
-					((PacketCipher) (Object) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
+					((PacketCipher) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
 				}
 				else
 				{
@@ -1098,7 +1098,7 @@ namespace SshTransport
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
-						BufferCopy.i(compressBuffer, 0, output, 5, payloadLength - 5);
+						BufferCopy.Copy(compressBuffer, 0, output, 5, payloadLength - 5);
 					}
 					else
 					{
@@ -1112,7 +1112,7 @@ namespace SshTransport
 						outgoingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 						outgoingMac.TransformBlock(output, 0, totalLength, output, 0);
 						outgoingMac.TransformFinalBlock(new byte[0], 0, 0);
-						BufferCopy.i(CryptoUtil.K(outgoingMac), 0, output, totalLength, outgoingMacLength);
+						BufferCopy.Copy(CryptoUtil.K(outgoingMac), 0, output, totalLength, outgoingMacLength);
 					}
 					if (outgoingCipher != null)
 					{
@@ -1123,7 +1123,7 @@ namespace SshTransport
 			catch (Exception encryptError)
 			{
 				error = encryptError;
-				message = "Error encrypting packet: " + SshException.j(error);
+				message = "Error encrypting packet: " + SshException.GetMessage(error);
 				try
 				{
 					base.n(false, false);
@@ -1134,7 +1134,7 @@ namespace SshTransport
 					try
 					{
 						sending = false;
-						CollectionUtil.j(dnx);
+						CollectionUtil.PulseAll(dnx);
 					}
 					finally
 					{
@@ -1161,9 +1161,9 @@ namespace SshTransport
 				catch (Exception sendError)
 				{
 					error = sendError;
-					if (((Object) error is SshException) && (((SshException) (Object) error).G() == 135))
+					if ((error is SshException) && (((SshException) error).G() == 135))
 					{
-						blockedError = (SshException) (Object) error;
+						blockedError = (SshException) error;
 					}
 					else
 					{
@@ -1175,7 +1175,7 @@ namespace SshTransport
 						{
 							sending = false;
 						}
-						message = "Error sending packet: " + SshException.j(error);
+						message = "Error sending packet: " + SshException.GetMessage(error);
 						throw new SshException(error, 1000, message);
 					}
 				}
@@ -1189,7 +1189,7 @@ namespace SshTransport
 				{
 					throw blockedError;
 				}
-				CollectionUtil.j(dnx);
+				CollectionUtil.PulseAll(dnx);
 			}
 			finally
 			{
@@ -1220,7 +1220,7 @@ namespace SshTransport
 				}
 				base.Io();
 				Closing = false;
-				CollectionUtil.j(dnx);
+				CollectionUtil.PulseAll(dnx);
 			}
 			finally
 			{
@@ -1284,7 +1284,7 @@ namespace SshTransport
 			}
 			else
 			{
-				foundAlgorithm = reader.xy();
+				foundAlgorithm = reader.ReadString();
 				if (algorithm.Length > 0 && !algorithm.Equals(foundAlgorithm))
 				{
 					String[] parts = new String[5];
@@ -1296,7 +1296,7 @@ namespace SshTransport
 					message = String.Concat(parts);
 					throw new SshException(1010, message);
 				}
-				signature = reader.xr();
+				signature = reader.ReadBinaryString();
 			}
 			keyParameters = ToKeyParameters(key, true);
 			hashName = "SHA1";
@@ -1323,8 +1323,8 @@ namespace SshTransport
 				{
 					ecReader = new SshPacket(signature);
 					ecSignature = new ByteBuffer2();
-					ecSignature.j(EcdsaKey.K(ecReader.xr(), CurveHelper.G(ecKey.U)));
-					ecSignature.j(EcdsaKey.K(ecReader.xr(), CurveHelper.G(ecKey.U)));
+					ecSignature.j(EcdsaKey.K(ecReader.ReadBinaryString(), CurveHelper.G(ecKey.U)));
+					ecSignature.j(EcdsaKey.K(ecReader.ReadBinaryString(), CurveHelper.G(ecKey.U)));
 					signature = ecSignature.j();
 				}
 			}
@@ -1346,7 +1346,7 @@ namespace SshTransport
 				bytes = value.P();
 				if (bytes[0] == 0)
 				{
-					bytes = ByteUtil.K(bytes, 1, bytes.Length - 1);
+					bytes = ByteUtil.CopyRange(bytes, 1, bytes.Length - 1);
 				}
 				result = bytes;
 			}
@@ -1374,14 +1374,14 @@ namespace SshTransport
 			System.Security.Cryptography.DSAParameters dsaParameters;
 			DsaParameters dsaDomain;
 			Object result;
-			if (key.rY() == 1)
+			if (key.GetKeyType() == 1)
 			{
 				rsaPrivate = null;
 				if (!publicOnly)
 				{
-					rsaPrivate = (RsaKeyMaterial) (Object) key.rT();
+					rsaPrivate = (RsaKeyMaterial) key.GetPrivateKey();
 				}
-				rsaPublic = (RsaPublicKeyMaterial) (Object) key.rD();
+				rsaPublic = (RsaPublicKeyMaterial) key.GetPublicKey();
 				if (rsaPrivate == null && rsaPublic == null)
 				{
 					result = null;
@@ -1398,9 +1398,9 @@ namespace SshTransport
 					{
 						rsaParameters.Modulus = ToUnsignedBytes(rsaPrivate.xu());
 						rsaParameters.D = ToUnsignedBytes(rsaPrivate.xp());
-						if ((Object) rsaPrivate is RsaPrivateKeyMaterial)
+						if (rsaPrivate is RsaPrivateKeyMaterial)
 						{
-							rsaFull = (RsaPrivateKeyMaterial) (Object) rsaPrivate;
+							rsaFull = (RsaPrivateKeyMaterial) rsaPrivate;
 							rsaParameters.Exponent = ToUnsignedBytes(rsaFull.xh());
 							rsaParameters.P = ToUnsignedBytes(rsaFull.xL());
 							rsaParameters.Q = ToUnsignedBytes(rsaFull.xe());
@@ -1412,14 +1412,14 @@ namespace SshTransport
 					result = rsaParameters;
 				}
 			}
-			else if (key.rY() == 3)
+			else if (key.GetKeyType() == 3)
 			{
 				ecPrivate = null;
 				if (!publicOnly)
 				{
-					ecPrivate = (EcKeyMaterial) (Object) key.rT();
+					ecPrivate = (EcKeyMaterial) key.GetPrivateKey();
 				}
-				ecPublic = (EcPublicKeyMaterial) (Object) key.rD();
+				ecPublic = (EcPublicKeyMaterial) key.GetPublicKey();
 				if (ecPrivate == null && ecPublic == null)
 				{
 					result = null;
@@ -1429,14 +1429,14 @@ namespace SshTransport
 					result = KeyBuilder.f(ecPrivate, ecPublic);
 				}
 			}
-			else if (key.rY() == 4)
+			else if (key.GetKeyType() == 4)
 			{
 				edPrivate = null;
 				if (!publicOnly)
 				{
-					edPrivate = (EdKeyMaterial) (Object) key.rT();
+					edPrivate = (EdKeyMaterial) key.GetPrivateKey();
 				}
-				edPublic = (EdPublicKeyMaterial) (Object) key.rD();
+				edPublic = (EdPublicKeyMaterial) key.GetPublicKey();
 				if (edPrivate == null && edPublic == null)
 				{
 					result = null;
@@ -1451,9 +1451,9 @@ namespace SshTransport
 				dsaPrivate = null;
 				if (!publicOnly)
 				{
-					dsaPrivate = (DsaKeyMaterial) (Object) key.rT();
+					dsaPrivate = (DsaKeyMaterial) key.GetPrivateKey();
 				}
-				dsaPublic = (DsaPublicKeyMaterial) (Object) key.rD();
+				dsaPublic = (DsaPublicKeyMaterial) key.GetPublicKey();
 				if (dsaPrivate == null && dsaPublic == null)
 				{
 					result = null;
@@ -1553,8 +1553,8 @@ namespace SshTransport
 						ecWriter = new SshPacket();
 
 						half = signature.Length / 2;
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.K(signature, 0, half)));
-						ecWriter.YE(CryptoUtil.MK(ByteUtil.K(signature, half, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, 0, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, half, half)));
 						signature = ecWriter.O();
 					}
 				}
@@ -1586,7 +1586,7 @@ namespace SshTransport
 				keyType = "";
 				if (keyParameters is System.Security.Cryptography.RSAParameters)
 				{
-					if (!ByteUtil.Gy(algorithm))
+					if (!ByteUtil.IsNullOrEmpty(algorithm))
 					{
 						keyType = algorithm;
 					}
@@ -1621,7 +1621,7 @@ namespace SshTransport
 				}
 				else
 				{
-					if (!ByteUtil.Gy(algorithm))
+					if (!ByteUtil.IsNullOrEmpty(algorithm))
 					{
 						keyType = algorithm;
 					}
@@ -1630,13 +1630,13 @@ namespace SshTransport
 						keyType = "ssh-dss";
 					}
 				}
-				packet.JK(keyType.Length + signature.Length + 8);
-				packet.Yn(keyType);
-				packet.YE(signature);
+				packet.WriteUInt32(keyType.Length + signature.Length + 8);
+				packet.WriteString(keyType);
+				packet.WriteBinaryString(signature);
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Cannot sign data: " + SshException.j(cryptoError);
+				message = "Cannot sign data: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1013, message);
 			}
 		}
@@ -1644,23 +1644,23 @@ namespace SshTransport
 		/// <summary>
 		/// Sends an SSH_MSG_CHANNEL_DATA packet with the given data.
 		/// </summary>
-		protected internal virtual void SendChannelPacket(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal virtual void SendChannelPacket(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			SshPacket packet = CreatePacket(94);
-			packet.JK(channel.GetRemoteId());
+			packet.WriteUInt32(channel.GetRemoteId());
 			packet.j(data, offset, count);
 			SendPacket(packet);
 			channel.ConsumeRemoteWindow(count);
 			if (channel.GetChannelFlags() > 0)
 			{
-				channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+				channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 			}
 		}
 
 		/// <summary>
 		/// Sends the given data to the specified channel, waiting for window space.
 		/// </summary>
-		protected internal virtual void SendChannelDataChunked(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal virtual void SendChannelDataChunked(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			int sent = 0, chunk = 0;
 			while (sent < count)
@@ -1695,14 +1695,14 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the given data to the specified channel.
 		/// </summary>
-		protected internal void SendChannelData(SshChannel2 channel, byte[] data)
+		protected internal void SendChannelData(SshSessionChannel channel, byte[] data)
 		{
 			this.SendChannelDataChunked(channel, data, 0, data.Length);
 		}
 		/// <summary>
 		/// Sends the given data to the specified channel without blocking.
 		/// </summary>
-		protected internal void SendChannelBytes(SshChannel2 channel, byte[] data)
+		protected internal void SendChannelBytes(SshSessionChannel channel, byte[] data)
 		{
 			SendChannelWindowed(channel, data, 0, data.Length);
 		}
@@ -1710,7 +1710,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the given data to the specified channel without blocking.
 		/// </summary>
-		protected internal void SendChannelWindowed(SshChannel2 channel, byte[] data, int offset, int count)
+		protected internal void SendChannelWindowed(SshSessionChannel channel, byte[] data, int offset, int count)
 		{
 			channel.SetExitStatus(0);
 			int chunk;
@@ -1733,7 +1733,7 @@ namespace SshTransport
 				}
 				chunk = channel.ComputeSendSize(count - channel.GetExitStatus(), maxPacketSize);
 				packet = CreatePacket(94);
-				packet.JK(channel.GetRemoteId());
+				packet.WriteUInt32(channel.GetRemoteId());
 				packet.j(data, offset + channel.GetExitStatus(), chunk);
 				try
 				{
@@ -1779,13 +1779,13 @@ namespace SshTransport
 			catch (SshException error)
 			{
 				System.Collections.IEnumerator keys;
-				SshChannel2 channel;
+				SshSessionChannel channel;
 				if (error.G() == 135)
 				{
-					keys = CollectionUtil.G(Channels);
+					keys = CollectionUtil.GetKeys(Channels);
 					while (keys.MoveNext())
 					{
-						channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+						channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 						channel.SetPendingRequests(channel.GetPendingRequests() | 4);
 					}
 					blockedOutput.O(data, ct(), count - ct());
@@ -1832,7 +1832,7 @@ namespace SshTransport
 				finally
 				{
 					awaitingReply = false;
-					CollectionUtil.j(dnx);
+					CollectionUtil.PulseAll(dnx);
 				}
 			}
 			finally
@@ -1982,20 +1982,20 @@ namespace SshTransport
 		{
 			Log("Preparing algorithm negotiation.");
 			SshPacket packet = CreatePacket(20);
-			packet.Yf(16);
-			packet.Yn(ByteUtil.dd(kexAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(hostKeyAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(encryptionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(macAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(macAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(compressionAlgorithms, ","));
-			packet.Yn(ByteUtil.dd(compressionAlgorithms, ","));
+			packet.WriteRandomBytes(16);
+			packet.WriteString(ByteUtil.Join(kexAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(hostKeyAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(encryptionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(macAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(macAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(compressionAlgorithms, ","));
+			packet.WriteString(ByteUtil.Join(compressionAlgorithms, ","));
 			// indicate no language support (both directions)
-			packet.Yn("");
-			packet.Yn("");
-			packet.Jn(false);
-			packet.YE(SshConstants.k);
+			packet.WriteString("");
+			packet.WriteString("");
+			packet.WriteBoolean(false);
+			packet.WriteBinaryString(SshConstants.k);
 			// Save value for future exchange computations
 			SendRaw(packet.S(5));
 			KeyExchangeState = 0;
@@ -2087,7 +2087,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				String message = "Cannot generate X: " + SshException.j(cryptoError);
+				String message = "Cannot generate X: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 
@@ -2112,42 +2112,42 @@ namespace SshTransport
 		{
 			Log("Reading remote enabled algorithm list.");
 			StoreRemoteKexInit(packet.O());
-			packet.Yb(16);
-			String[] remoteKex = ByteUtil.JO(packet.xy(), ",");
-			String[] remoteHostKeys = ByteUtil.JO(packet.xy(), ",");
+			packet.ReadBytes(16);
+			String[] remoteKex = ByteUtil.SplitList(packet.ReadString(), ",");
+			String[] remoteHostKeys = ByteUtil.SplitList(packet.ReadString(), ",");
 
 			KeyExchangeAlgorithm = NegotiateOrFail(kexAlgorithms, remoteKex, "key exchange");
 			ServerHostKeyAlgorithm = NegotiateOrFail(hostKeyAlgorithms, remoteHostKeys, "server host key");
-			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.JO(packet.xy(), ","), "client encryption");
-			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.JO(packet.xy(), ","), "server encryption");
+			ClientEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client encryption");
+			ServerEncryption = NegotiateOrFail(encryptionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server encryption");
 			if (this.IsAeadCipher(ClientEncryption))
 			{
-				packet.xy();
+				packet.ReadString();
 				ClientMac = "none";
 			}
 			else
 			{
-				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.JO(packet.xy(), ","), "client MAC");
+				ClientMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client MAC");
 			}
 			if (this.IsAeadCipher(ServerEncryption))
 			{
-				packet.xy();
+				packet.ReadString();
 				ServerMac = "none";
 			}
 			else
 			{
-				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.JO(packet.xy(), ","), "server MAC");
+				ServerMac = NegotiateOrFail(macAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server MAC");
 			}
-			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.JO(packet.xy(), ","), "client compression");
-			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.JO(packet.xy(), ","), "server compression");
-			packet.xy();
-			packet.xy();
+			ClientCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "client compression");
+			ServerCompression = NegotiateOrFail(compressionAlgorithms, ByteUtil.SplitList(packet.ReadString(), ","), "server compression");
+			packet.ReadString();
+			packet.ReadString();
 			// a guessed packet follows: the guess is wrong unless both first choices were selected
 			KexGuessWrong = false;
 			bool guessFollows = packet.E();
 			if (guessFollows)
 			{
-				if (!(ByteUtil.JS(KeyExchangeAlgorithm, remoteKex[0]) && ByteUtil.JS(ServerHostKeyAlgorithm, remoteHostKeys[0])))
+				if (!(ByteUtil.EqualsIgnoreCase(KeyExchangeAlgorithm, remoteKex[0]) && ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm, remoteHostKeys[0])))
 				{
 					KexGuessWrong = true;
 				}
@@ -2244,34 +2244,34 @@ namespace SshTransport
 		{
 			PrepareKeyExchange();
 			SshPacket data = new SshPacket();
-			data.Yn(this.StripVersionPrefix(LocalIdentification));
-			data.Yn(this.StripVersionPrefix(RemoteIdentification));
-			data.YE(ClientKexInit);
-			data.YE(ServerKexInit);
-			data.YE(ServerHostKeyBlob);
+			data.WriteString(this.StripVersionPrefix(LocalIdentification));
+			data.WriteString(this.StripVersionPrefix(RemoteIdentification));
+			data.WriteBinaryString(ClientKexInit);
+			data.WriteBinaryString(ServerKexInit);
+			data.WriteBinaryString(ServerHostKeyBlob);
 			String message;
 			if (AlgorithmNames.IsGroupExchangeName(KeyExchangeAlgorithm))
 			{
 				if (!this.UseFixedDhGroup)
 				{
-					data.JK(DhMinGroupSize);
+					data.WriteUInt32(DhMinGroupSize);
 				}
-				data.JK(DhPreferredGroupSize);
+				data.WriteUInt32(DhPreferredGroupSize);
 				if (!this.UseFixedDhGroup)
 				{
-					data.JK(DhMaxGroupSize);
+					data.WriteUInt32(DhMaxGroupSize);
 				}
-				data.YE(DhPrime.P());
-				data.YE(DhGenerator.P());
-				data.YE(DhE.P());
-				data.YE(DhF.P());
-				data.YE(DhSharedSecret.P());
+				data.WriteBinaryString(DhPrime.P());
+				data.WriteBinaryString(DhGenerator.P());
+				data.WriteBinaryString(DhE.P());
+				data.WriteBinaryString(DhF.P());
+				data.WriteBinaryString(DhSharedSecret.P());
 			}
 			else
 			{
-				data.YE(DhE.P());
-				data.YE(DhF.P());
-				data.YE(DhSharedSecret.P());
+				data.WriteBinaryString(DhE.P());
+				data.WriteBinaryString(DhF.P());
+				data.WriteBinaryString(DhSharedSecret.P());
 			}
 			try
 			{
@@ -2279,7 +2279,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Failed to generate exchange hash: " + SshException.j(cryptoError);
+				message = "Failed to generate exchange hash: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1011, message);
 			}
 			// only save the H value the first time
@@ -2351,21 +2351,21 @@ namespace SshTransport
 
 				// HASH(K || H || letter || session_id)
 				data = new SshPacket();
-				data.YE(secret);
+				data.WriteBinaryString(secret);
 				data.r(hash);
 				data.Jf((byte) letter);
 				data.r(SessionId);
 				digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
 				filled = System.Math.Min(digest.Length, length);
-				BufferCopy.i(digest, 0, key, 0, filled);
+				BufferCopy.Copy(digest, 0, key, 0, filled);
 				while (filled < key.Length)
 				{
 					data = new SshPacket();
-					data.YE(secret);
+					data.WriteBinaryString(secret);
 					data.r(hash);
 					data.X(key, 0, filled);
 					digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
-					BufferCopy.i(digest, 0, key, filled, System.Math.Min(length - filled, digest.Length));
+					BufferCopy.Copy(digest, 0, key, filled, System.Math.Min(length - filled, digest.Length));
 					filled += digest.Length;
 				}
 
@@ -2377,7 +2377,7 @@ namespace SshTransport
 				parts[0] = "Failed to calculate key '";
 				parts[1] = letter;
 				parts[2] = "': ";
-				parts[3] = SshException.j(cryptoError);
+				parts[3] = SshException.GetMessage(cryptoError);
 				message = string.Concat(parts);
 				throw new SshException(1012, message);
 			}
@@ -2417,7 +2417,7 @@ namespace SshTransport
 				}
 				else
 				{
-					macParts = ByteUtil.JO(macName, "-");
+					macParts = ByteUtil.SplitList(macName, "-");
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
@@ -2431,7 +2431,7 @@ namespace SshTransport
 						}
 					}
 					outgoingMac = null;
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2470,7 +2470,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Error calculating encryption keyset: " + SshException.j(cryptoError);
+				message = "Error calculating encryption keyset: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 		}
@@ -2522,7 +2522,7 @@ namespace SshTransport
 				if (cipherName.EndsWith("-ctr"))
 				{
 					cipherName = ByteUtil.D(cipherName, 0, cipherName.Length - 4);
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2543,7 +2543,7 @@ namespace SshTransport
 				}
 				else
 				{
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2625,7 +2625,7 @@ namespace SshTransport
 				}
 				else
 				{
-					macParts = ByteUtil.JO(macName, "-");
+					macParts = ByteUtil.SplitList(macName, "-");
 					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
@@ -2639,7 +2639,7 @@ namespace SshTransport
 						}
 					}
 					incomingMac = null;
-					if ((Object) CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.H() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2680,7 +2680,7 @@ namespace SshTransport
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
-				message = "Error calculating decryption keyset: " + SshException.j(cryptoError);
+				message = "Error calculating decryption keyset: " + SshException.GetMessage(cryptoError);
 				throw new SshException(1006, message);
 			}
 		}
@@ -2699,7 +2699,7 @@ namespace SshTransport
 				keyStream = new byte[blocks * counter.Length];
 				for (index = 0; index < blocks; index++)
 				{
-					BufferCopy.i(counter, 0, keyStream, counter.Length * index, counter.Length);
+					BufferCopy.Copy(counter, 0, keyStream, counter.Length * index, counter.Length);
 					IncrementCounter(counter);
 				}
 
@@ -2743,14 +2743,14 @@ namespace SshTransport
 		protected internal int GetHostKeyType()
 		{
 			int retVal;
-			bool hasKey = certificate != null && certificate.rU();
+			bool hasKey = certificate != null && certificate.HasPrivateKey();
 			if (!hasKey)
 			{
 				retVal = 0;
 			}
 			else
 			{
-				retVal = certificate.rY();
+				retVal = certificate.GetKeyType();
 			}
 			return retVal;
 		}
@@ -2768,9 +2768,9 @@ namespace SshTransport
 			if (keyParameters is System.Security.Cryptography.RSAParameters)
 			{
 				rsaParameters = (System.Security.Cryptography.RSAParameters) keyParameters;
-				blob.Yn("ssh-rsa");
-				blob.YE(new BigNumber(1, rsaParameters.Exponent).P());
-				blob.YE(new BigNumber(1, rsaParameters.Modulus).P());
+				blob.WriteString("ssh-rsa");
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Exponent).P());
+				blob.WriteBinaryString(new BigNumber(1, rsaParameters.Modulus).P());
 			}
 			else if (keyParameters is EcdsaKey)
 			{
@@ -2786,11 +2786,11 @@ namespace SshTransport
 			else
 			{
 				dsaParameters = (System.Security.Cryptography.DSAParameters) keyParameters;
-				blob.Yn("ssh-dss");
-				blob.YE(new BigNumber(1, dsaParameters.P).P());
-				blob.YE(new BigNumber(1, dsaParameters.Q).P());
-				blob.YE(new BigNumber(1, dsaParameters.G).P());
-				blob.YE(new BigNumber(1, dsaParameters.Y).P());
+				blob.WriteString("ssh-dss");
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.P).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Q).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.G).P());
+				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Y).P());
 			}
 			result = blob.O();
 			return result;
@@ -2800,8 +2800,8 @@ namespace SshTransport
 		{
 			byte[] result;
 			bool usePublicKey =
-				ByteUtil.JS("ssh-rsa", algorithm) ||
-				ByteUtil.JS("ssh-dss", algorithm) ||
+				ByteUtil.EqualsIgnoreCase("ssh-rsa", algorithm) ||
+				ByteUtil.EqualsIgnoreCase("ssh-dss", algorithm) ||
 				this.GetHostKeyType() == 3 ||
 				this.GetHostKeyType() == 4;
 			if (usePublicKey)
@@ -2818,17 +2818,17 @@ namespace SshTransport
 		/// <summary>
 		/// Asks the SSH server for a new channel to be used for port forwarding.
 		/// </summary>
-		public SshChannel2 OpenChannel(String host, int port, String originHost, int originPort)
+		public SshSessionChannel OpenChannel(String host, int port, String originHost, int originPort)
 		{
-			SshChannel2 channel = this.CreateDirectChannel();
+			SshSessionChannel channel = this.CreateDirectChannel();
 			this.SendChannelOpenRequest(channel, host, port, originHost, originPort);
-			SshChannel2 retVal = channel;
+			SshSessionChannel retVal = channel;
 			return retVal;
 		}
 		/// <summary>
 		/// Makes a forwarding request to the server for a channel.
 		/// </summary>
-		public void SendChannelOpenRequest(SshChannel2 channel, String host, int port, String originHost, int originPort)
+		public void SendChannelOpenRequest(SshSessionChannel channel, String host, int port, String originHost, int originPort)
 		{
 			object[] extra;
 			object[] values = new object[4];
@@ -2846,7 +2846,7 @@ namespace SshTransport
 		/// For "direct-tcpip" and "forwarded-tcpip" channels, extra holds the host and port to connect to
 		/// followed by the originating host and port (see IETF RFC 4254).
 		/// </remarks>
-		public void SendChannelRequest(SshChannel2 channel, object[] extra)
+		public void SendChannelRequest(SshSessionChannel channel, object[] extra)
 		{
 			string channelType;
 			SshPacket request, reply;
@@ -2857,16 +2857,16 @@ namespace SshTransport
 			}
 			channelType = channel.GetChannelType();
 			request = CreatePacket(90);
-			request.Yn(channelType);
-			request.JK(channel.GetLocalId());
-			request.JK(channel.GetLocalWindow());
-			request.JK(channel.GetLocalMaxPacket());
-			if (ByteUtil.JS(channelType, "direct-tcpip") || ByteUtil.JS(channelType, "forwarded-tcpip"))
+			request.WriteString(channelType);
+			request.WriteUInt32(channel.GetLocalId());
+			request.WriteUInt32(channel.GetLocalWindow());
+			request.WriteUInt32(channel.GetLocalMaxPacket());
+			if (ByteUtil.EqualsIgnoreCase(channelType, "direct-tcpip") || ByteUtil.EqualsIgnoreCase(channelType, "forwarded-tcpip"))
 			{
-				request.Yn((String) extra[0]);
-				request.JK((int) extra[1]);
-				request.Yn((String) extra[2]);
-				request.JK((int) extra[3]);
+				request.WriteString((String) extra[0]);
+				request.WriteUInt32((int) extra[1]);
+				request.WriteString((String) extra[2]);
+				request.WriteUInt32((int) extra[3]);
 			}
 			byte[] replyTypes = new byte[2] {91, 92};
 			reply = this.SendAndAwaitReply(request, replyTypes);
@@ -2881,7 +2881,7 @@ namespace SshTransport
 					{
 						break;
 					}
-					channel.SetRemote(reply.xi(), reply.YS(4), reply.xi());
+					channel.SetRemote(reply.ReadUInt32(), reply.ReadUnsigned(4), reply.ReadUInt32());
 					Log("Successfully opened \"" + channel.GetChannelType() + "\" channel [" + channel.GetChannelArgs() + "].");
 					OnChannelOpened(channel);
 					OnChannelWritable(channel);
@@ -2904,18 +2904,18 @@ namespace SshTransport
 		/// <summary>
 		/// Generates a new forwarding channel not bound to any port.
 		/// </summary>
-		public SshChannel2 CreateDirectChannel()
+		public SshSessionChannel CreateDirectChannel()
 		{
-			SshChannel2 retVal = CreateChannel("direct-tcpip");
+			SshSessionChannel retVal = CreateChannel("direct-tcpip");
 			return retVal;
 		}
 		/// <summary>
 		/// Creates and registers a local channel of the given type.
 		/// </summary>
-		public virtual SshChannel2 CreateChannel(String channelType)
+		public virtual SshSessionChannel CreateChannel(String channelType)
 		{
 			int index = CurrentChannelIndex;
-			while (CollectionUtil.i(Channels, String.Concat(index)) != null)
+			while (CollectionUtil.Get(Channels, String.Concat(index)) != null)
 			{
 				index = (index + 1) % this.GetMaxChannelCount();
 				if (index == CurrentChannelIndex)
@@ -2926,10 +2926,10 @@ namespace SshTransport
 
 			CurrentChannelIndex = index;
 			Log("Attempting to open \"" + channelType + "\" channel [" + index + "].");
-			SshChannel2 channel = this.CreateChannelObject(this, channelType, String.Concat(index));
+			SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 			channel.SetLocal(index, maxWindowSize, maxPacketSize);
-			CollectionUtil.n(Channels, String.Concat(index), channel);
-			SshChannel2 retVal = channel;
+			CollectionUtil.Put(Channels, String.Concat(index), channel);
+			SshSessionChannel retVal = channel;
 			return retVal;
 		}
 
@@ -2939,7 +2939,7 @@ namespace SshTransport
 		protected internal virtual void HandleChannelOpen(SshPacket packet)
 		{
 			int index = CurrentChannelIndex;
-			while (CollectionUtil.i(Channels, String.Concat(index)) != null)
+			while (CollectionUtil.Get(Channels, String.Concat(index)) != null)
 			{
 				index = (index + 1) % this.GetMaxChannelCount();
 				if (index == CurrentChannelIndex)
@@ -2949,32 +2949,32 @@ namespace SshTransport
 			}
 
 			CurrentChannelIndex = index;
-			string channelType = packet.xy();
-			int remoteId = packet.xi();
-			long remoteWindow = packet.xi();
-			int remoteMaxPacket = packet.xi();
+			string channelType = packet.ReadString();
+			int remoteId = packet.ReadUInt32();
+			long remoteWindow = packet.ReadUInt32();
+			int remoteMaxPacket = packet.ReadUInt32();
 			byte[] data = packet.w(packet.i(), packet.n() - packet.i());
 			bool[] accept = new bool[1];
 			AllowChannelOpen(String.Concat(index), channelType, data, accept);
 			if (!accept[0])
 			{
 				packet = CreatePacket(92);
-				packet.JK(remoteId);
-				packet.JK(2);
-				packet.Yn("Connection denied by software.");
-				packet.Yn("");
+				packet.WriteUInt32(remoteId);
+				packet.WriteUInt32(2);
+				packet.WriteString("Connection denied by software.");
+				packet.WriteString("");
 			}
 			else
 			{
-				SshChannel2 channel = this.CreateChannelObject(this, channelType, String.Concat(index));
+				SshSessionChannel channel = this.CreateChannelObject(this, channelType, String.Concat(index));
 				channel.SetLocal(CurrentChannelIndex, 1048576, 16384);
 				channel.SetRemote(remoteId, remoteWindow, remoteMaxPacket);
-				CollectionUtil.n(Channels, String.Concat(index), channel);
+				CollectionUtil.Put(Channels, String.Concat(index), channel);
 				packet = CreatePacket(91);
-				packet.JK(channel.GetRemoteId());
-				packet.JK(channel.GetLocalId());
-				packet.JK(channel.GetLocalWindow());
-				packet.JK(channel.GetLocalMaxPacket());
+				packet.WriteUInt32(channel.GetRemoteId());
+				packet.WriteUInt32(channel.GetLocalId());
+				packet.WriteUInt32(channel.GetLocalWindow());
+				packet.WriteUInt32(channel.GetLocalMaxPacket());
 				OnChannelOpened(channel);
 			}
 			SendPacket(packet);
@@ -2983,34 +2983,34 @@ namespace SshTransport
 		/// <summary>
 		/// Instantiates a new channel.
 		/// </summary>
-		protected internal virtual SshChannel2 CreateChannelObject(SshTransportBase transport, String channelType, String channelId)
+		protected internal virtual SshSessionChannel CreateChannelObject(SshTransportBase transport, String channelType, String channelId)
 		{
-			SshChannel2 channel = new SshChannel2(transport, channelType, channelId ?? "");
+			SshSessionChannel channel = new SshSessionChannel(transport, channelType, channelId ?? "");
 			return channel;
 		}
 
 		/// <summary>
 		/// Retrieves a channel.
 		/// </summary>
-		protected internal SshChannel2 GetChannelById(String channelId)
+		protected internal SshSessionChannel GetChannelById(String channelId)
 		{
-			SshChannel2 retVal;
+			SshSessionChannel retVal;
 			if (!Channels.ContainsKey(channelId))
 			{
 				throw new SshException(1021, "Invalid channel id.");
 			}
-			retVal = (SshChannel2) CollectionUtil.i(Channels, channelId);
+			retVal = (SshSessionChannel) CollectionUtil.Get(Channels, channelId);
 			return retVal;
 		}
 
 		/// <summary>
 		/// Retrieves the channel that the packet refers to.
 		/// </summary>
-		protected internal SshChannel2 GetChannelFromPacket(SshPacket packet, bool consumeWindow)
+		protected internal SshSessionChannel GetChannelFromPacket(SshPacket packet, bool consumeWindow)
 		{
-			string channelId = string.Concat(packet.xi());
-			SshChannel2 channel;
-			SshChannel2 result;
+			string channelId = string.Concat(packet.ReadUInt32());
+			SshSessionChannel channel;
+			SshSessionChannel result;
 			if (!Channels.ContainsKey(channelId))
 			{
 				if (ignoreInvalidPackets)
@@ -3025,7 +3025,7 @@ namespace SshTransport
 			}
 			else
 			{
-				channel = (SshChannel2) CollectionUtil.i(Channels, channelId);
+				channel = (SshSessionChannel) CollectionUtil.Get(Channels, channelId);
 				if (consumeWindow)
 				{
 					int length = packet.n();
@@ -3046,14 +3046,14 @@ namespace SshTransport
 		/// <summary>
 		/// Sends an SSH_MSG_CHANNEL_WINDOW_ADJUST packet.
 		/// </summary>
-		protected internal void SendWindowAdjust(SshChannel2 channel)
+		protected internal void SendWindowAdjust(SshSessionChannel channel)
 		{
 			int increment = maxWindowSize - channel.GetLocalWindow();
 
 			SshPacket packet = CreatePacket(93);
 
-			packet.JK(channel.GetRemoteId());
-			packet.JK(increment);
+			packet.WriteUInt32(channel.GetRemoteId());
+			packet.WriteUInt32(increment);
 			SendPacket(packet);
 
 			channel.ReplenishLocalWindow(increment);
@@ -3062,7 +3062,7 @@ namespace SshTransport
 		/// <summary>
 		/// Closes the specified channel, sending an EOF first if configured.
 		/// </summary>
-		public void CloseChannel(SshChannel2 channel)
+		public void CloseChannel(SshSessionChannel channel)
 		{
 			if (sendEofBeforeClose)
 			{
@@ -3078,7 +3078,7 @@ namespace SshTransport
 		{
 			Log("Requesting service: \"" + service + "\".");
 			SshPacket packet = CreatePacket(5);
-			packet.Yn(service);
+			packet.WriteString(service);
 			SendAndReceiveByte(packet, 6);
 			Log("Service request \"" + service + "\" accepted.");
 		}
@@ -3094,7 +3094,7 @@ namespace SshTransport
 				parts[0] = "Could not negotiate ";
 				parts[1] = kind;
 				parts[2] = " algorithm. Remote host supports the following algorithms: \"";
-				parts[3] = ByteUtil.dd(remote, ",");
+				parts[3] = ByteUtil.Join(remote, ",");
 				parts[4] = "\".";
 				message = String.Concat(parts);
 				throw new SshException(1003, message);
@@ -3112,7 +3112,7 @@ namespace SshTransport
 			{
 				for (int remoteIndex = 0; remoteIndex < remote.Length; remoteIndex++)
 				{
-					if (ByteUtil.JS(local[localIndex], remote[remoteIndex]))
+					if (ByteUtil.EqualsIgnoreCase(local[localIndex], remote[remoteIndex]))
 					{
 						return local[localIndex];
 					}
@@ -3134,7 +3134,7 @@ namespace SshTransport
 			return retVal;
 		}
 
-		protected internal virtual void ProcessChannelWindow(SshChannel2 channel, int increment)
+		protected internal virtual void ProcessChannelWindow(SshSessionChannel channel, int increment)
 		{
 			channel.ReplenishRemoteWindow(increment);
 
@@ -3154,7 +3154,7 @@ namespace SshTransport
 		/// <summary>
 		/// Sends the outstanding data buffered on the channel.
 		/// </summary>
-		private void FlushPendingData(SshChannel2 channel)
+		private void FlushPendingData(SshSessionChannel channel)
 		{
 			int remaining = channel.GetChannelData().Length;
 			while (remaining > 0)
@@ -3225,11 +3225,11 @@ namespace SshTransport
 				throw error;
 			}
 
-			System.Collections.IEnumerator keys = CollectionUtil.G(Channels);
-			SshChannel2 channel;
+			System.Collections.IEnumerator keys = CollectionUtil.GetKeys(Channels);
+			SshSessionChannel channel;
 			while (keys.MoveNext())
 			{
-				channel = (SshChannel2) CollectionUtil.i(Channels, keys.Current);
+				channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 				if (flag == 1)
 				{
 					channel.SetPendingRequests(channel.GetPendingRequests() & -5);
@@ -3250,8 +3250,8 @@ namespace SshTransport
 		/// </summary>
 		protected internal virtual bool ProcessMessage(SshPacket packet)
 		{
-			SshChannel2 channel = null;
-			keepAliveDeadline = BufferCopy.r() + GetKeepAliveInterval() * 1000;
+			SshSessionChannel channel = null;
+			keepAliveDeadline = BufferCopy.UnixTimeMillis() + GetKeepAliveInterval() * 1000;
 			keepAliveCount = 0;
 			if (this.RekeyPending && GetMessageType(packet) == 20)
 			{
@@ -3269,9 +3269,9 @@ namespace SshTransport
 				case 1:
 				{
 					// SSH_MSG_DISCONNECT
-					int reason = packet.xi();
-					String description = packet.xy();
-					packet.xy();
+					int reason = packet.ReadUInt32();
+					String description = packet.ReadString();
+					packet.ReadString();
 					Log("Disconnected: [" + reason + "] " + description);
 					base.n(false, false);
 					break;
@@ -3314,10 +3314,10 @@ namespace SshTransport
 					bytesSinceRekey = 0;
 					ProcessChannelFlags(2);
 
-					System.Collections.IEnumerator values = CollectionUtil.T(Channels.Values);
+					System.Collections.IEnumerator values = CollectionUtil.Enumerate(Channels.Values);
 					while (values.MoveNext())
 					{
-						SshChannel2 openChannel = (SshChannel2) values.Current;
+						SshSessionChannel openChannel = (SshSessionChannel) values.Current;
 						if (openChannel.GetLocalWindow() <= 0)
 						{
 							SendWindowAdjust(openChannel);
@@ -3331,9 +3331,9 @@ namespace SshTransport
 				{
 					// SSH_MSG_GLOBAL_REQUEST
 					int position = packet.i();
-					String requestName = packet.xy();
+					String requestName = packet.ReadString();
 					bool wantReply = packet.E();
-					if (ByteUtil.JS(requestName, "keepalive@openssh.com"))
+					if (ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com"))
 					{
 						if (wantReply)
 						{
@@ -3359,7 +3359,7 @@ namespace SshTransport
 						if (GetDefaultChannelIdleTimeout() > 0)
 						{
 							channel.SetChannelFlags(GetDefaultChannelIdleTimeout());
-							channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+							channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 						}
 					}
 					catch (SshException error)
@@ -3378,7 +3378,7 @@ namespace SshTransport
 					channel = GetChannelFromPacket(packet, false);
 					if (channel != null)
 					{
-						this.ProcessChannelWindow(channel, packet.xi());
+						this.ProcessChannelWindow(channel, packet.ReadUInt32());
 					}
 					break;
 				}
@@ -3394,11 +3394,11 @@ namespace SshTransport
 					{
 						if (channel.GetChannelFlags() > 0)
 						{
-							channel.SetByteCounter(BufferCopy.r() + channel.GetChannelFlags() * base.B);
+							channel.SetByteCounter(BufferCopy.UnixTimeMillis() + channel.GetChannelFlags() * base.B);
 						}
 						if (channel.GetPendingLength() > 0)
 						{
-							channel.FlushBuffer(packet.xr());
+							channel.FlushBuffer(packet.ReadBinaryString());
 						}
 						else
 						{
@@ -3451,11 +3451,11 @@ namespace SshTransport
 					{
 						break;
 					}
-					String requestName = packet.xy();
+					String requestName = packet.ReadString();
 					bool wantReply = packet.E();
 					bool[] success = new bool[1];
-					bool isKeepAlive = ByteUtil.JS(requestName, "keepalive@openssh.com");
-					if (puttyCompatible && ByteUtil.JS(requestName, "winadj@putty.projects.tartarus.org"))
+					bool isKeepAlive = ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com");
+					if (puttyCompatible && ByteUtil.EqualsIgnoreCase(requestName, "winadj@putty.projects.tartarus.org"))
 					{
 						rekeyThreshold = 0;
 					}
@@ -3470,7 +3470,7 @@ namespace SshTransport
 					if (wantReply)
 					{
 						SshPacket reply = success[0] ? CreatePacket(99) : CreatePacket(100);
-						reply.JK(channel.GetRemoteId());
+						reply.WriteUInt32(channel.GetRemoteId());
 						channel.ForwardMessage(reply);
 					}
 					if (success[0] && !isKeepAlive)
@@ -3543,19 +3543,19 @@ namespace SshTransport
 			String message;
 			try
 			{
-				BufferCopy.i(data, offset, inBuffer, inRead, count);
+				BufferCopy.Copy(data, offset, inBuffer, inRead, count);
 			}
 			catch (Exception copyError)
 			{
 				error = copyError;
-				message = "Packet processing failed: " + SshException.j(error);
+				message = "Packet processing failed: " + SshException.GetMessage(error);
 				throw new SshException(error, 1015, message);
 			}
 			inRead += count;
 			int decryptable;
 			if (this.IsIncomingAead())
 			{
-				inDecrypted += ((PacketCipher) (Object) incomingCipher).ProcessPacket(IncomingNonce, inBuffer, inDecrypted, inRead - inDecrypted, inBuffer, inDecrypted);
+				inDecrypted += ((PacketCipher) incomingCipher).ProcessPacket(IncomingNonce, inBuffer, inDecrypted, inRead - inDecrypted, inBuffer, inDecrypted);
 			}
 			else if (incomingCipher != null)
 			{
@@ -3570,7 +3570,7 @@ namespace SshTransport
 					catch (Exception decryptError)
 					{
 						error = decryptError;
-						message = "Packet decryption failed: " + SshException.j(error);
+						message = "Packet decryption failed: " + SshException.GetMessage(error);
 						throw new SshException(1015, message);
 					}
 				}
@@ -3628,7 +3628,7 @@ namespace SshTransport
 						// get the packet length
 						if (this.IsIncomingAead())
 						{
-							inPacketLength = ((PacketCipher) (Object) incomingCipher).GetPacketLength();
+							inPacketLength = ((PacketCipher) incomingCipher).GetPacketLength();
 						}
 						else
 						{
@@ -3651,7 +3651,7 @@ namespace SshTransport
 						if (inPacketLength > inBuffer.Length)
 						{
 							grown = new byte[inPacketLength];
-							BufferCopy.i(inBuffer, 0, grown, 0, inRead);
+							BufferCopy.Copy(inBuffer, 0, grown, 0, inRead);
 							inBuffer = grown;
 						}
 						inState = 2;
@@ -3681,7 +3681,7 @@ namespace SshTransport
 					if (incomingMacLength > 0)
 					{
 						count = Math.Min(remaining, incomingMacLength - inMacIndex);
-						BufferCopy.i(data, offset, inMac, inMacIndex, count);
+						BufferCopy.Copy(data, offset, inMac, inMacIndex, count);
 						inMacIndex += count;
 						offset += count;
 						remaining -= count;
@@ -3711,7 +3711,7 @@ namespace SshTransport
 						inSequence++;
 
 						// split off the payload
-						payload = ByteUtil.K(inBuffer, 5, inPacketLength - 5 - inBuffer[4] - (this.IsIncomingAead() ? 16 : 0));
+						payload = ByteUtil.CopyRange(inBuffer, 5, inPacketLength - 5 - inBuffer[4] - (this.IsIncomingAead() ? 16 : 0));
 						position = 0;
 
 						if (decompressor != null)
@@ -3753,7 +3753,7 @@ namespace SshTransport
 							}
 							while (decompressor.w() > 0);
 
-							payload = ByteUtil.K(decompressBuffer, 0, inflated);
+							payload = ByteUtil.CopyRange(decompressBuffer, 0, inflated);
 						}
 
 						inState = 0;
@@ -3767,7 +3767,7 @@ namespace SshTransport
 						{
 							pendingPackets.E(packet);
 						}
-						CollectionUtil.j(dnx);
+						CollectionUtil.PulseAll(dnx);
 
 						if (KeyExchangeState == 4)
 						{
@@ -3787,7 +3787,7 @@ namespace SshTransport
 			}
 			catch (Exception error)
 			{
-				this.j((error is SshException) ? (SshException) (Object) error : new SshException(error));
+				this.j((error is SshException) ? (SshException) error : new SshException(error));
 			}
 		}
 
@@ -3796,7 +3796,7 @@ namespace SshTransport
 		/// </summary>
 		private bool IsOutgoingAead()
 		{
-			bool retVal = (Object) outgoingCipher is PacketCipher;
+			bool retVal = outgoingCipher is PacketCipher;
 			return retVal;
 		}
 
@@ -3805,7 +3805,7 @@ namespace SshTransport
 		/// </summary>
 		private bool IsIncomingAead()
 		{
-			bool retVal = (Object) incomingCipher is PacketCipher;
+			bool retVal = incomingCipher is PacketCipher;
 			return retVal;
 		}
 
@@ -3826,19 +3826,19 @@ namespace SshTransport
 		private byte[] MaskPassword(byte[] data, int start)
 		{
 			byte[] copy = new byte[data.Length];
-			BufferCopy.i(data, 0, copy, 0, copy.Length);
+			BufferCopy.Copy(data, 0, copy, 0, copy.Length);
 
 			SshPacket reader = new SshPacket(copy);
-			reader.Yb(start);
+			reader.ReadBytes(start);
 			reader.b();
-			reader.xy();
-			reader.xy();
+			reader.ReadString();
+			reader.ReadString();
 			String method;
 			int length;
 			byte[] result;
 			if (reader.r() != 0)
 			{
-				method = reader.xy();
+				method = reader.ReadString();
 				if (!method.Equals("password"))
 				{
 					result = data;
@@ -3846,7 +3846,7 @@ namespace SshTransport
 				else
 				{
 					reader.E();
-					length = reader.xi();
+					length = reader.ReadUInt32();
 					for (int index = 0; index < length; index++)
 					{
 						copy[reader.i() + index] = (byte) 42;
@@ -4106,13 +4106,13 @@ namespace SshTransport
 		protected internal static bool IsX509Algorithm(String algorithm)
 		{
 			bool retVal;
-			if (ByteUtil.Gy(algorithm))
+			if (ByteUtil.IsNullOrEmpty(algorithm))
 			{
 				retVal = false;
 			}
 			else
 			{
-				retVal = ByteUtil.JS(algorithm, "x509v3-sign-rsa") || ByteUtil.JS(algorithm, "x509v3-sign-dss");
+				retVal = ByteUtil.EqualsIgnoreCase(algorithm, "x509v3-sign-rsa") || ByteUtil.EqualsIgnoreCase(algorithm, "x509v3-sign-dss");
 			}
 			return retVal;
 		}
@@ -4147,21 +4147,21 @@ namespace SshTransport
 		/// <summary>
 		/// Called when the remote end sends EOF on a channel.
 		/// </summary>
-		protected internal virtual void OnChannelEof(SshChannel2 channel)
+		protected internal virtual void OnChannelEof(SshSessionChannel channel)
 		{
 		}
 
 		/// <summary>
 		/// Called when extended data arrives on a channel.
 		/// </summary>
-		protected internal virtual void OnChannelExtendedData(SshChannel2 channel, SshPacket packet)
+		protected internal virtual void OnChannelExtendedData(SshSessionChannel channel, SshPacket packet)
 		{
 		}
 
 		/// <summary>
 		/// Called when a channel is ready for more data.
 		/// </summary>
-		protected internal virtual void OnChannelWritable(SshChannel2 channel)
+		protected internal virtual void OnChannelWritable(SshSessionChannel channel)
 		{
 		}
 

@@ -28,7 +28,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public ZipAesEncryptStream(ZipWriteStream output, int keyStrength, byte[] password, AesKeyData keyData) {
@@ -39,7 +39,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 			output.Write(Salt, 0, Salt.Length);
 			output.Write(PasswordVerifier, 0, PasswordVerifier.Length);
@@ -64,7 +64,7 @@ namespace SshTransport {
 					{
 						fill = length;
 					}
-					ArrayUtil.O(data, offset, buffer, this.bufferedCount, fill);
+					ArrayUtil.Copy(data, offset, buffer, this.bufferedCount, fill);
 					this.bufferedCount += fill;
 					if (this.bufferedCount == 16)
 					{
@@ -87,13 +87,13 @@ namespace SshTransport {
 						Authenticator.TransformBlock(block, 0, block.Length, block, 0);
 						Output.Write(block, 0, block.Length);
 					}
-					ArrayUtil.O(data, offset + whole, buffer, 0, length % 16);
+					ArrayUtil.Copy(data, offset + whole, buffer, 0, length % 16);
 					this.bufferedCount = length % 16;
 				}
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public void WriteByte(int value) {
@@ -125,7 +125,7 @@ namespace SshTransport {
 			}
 			catch (System.Exception error)
 			{
-				throw new System.IO.IOException(CryptoWrapException.T(error));
+				throw new System.IO.IOException(CryptoWrapException.GetMessage(error));
 			}
 		}
 		public void Finish() {

@@ -119,7 +119,7 @@ namespace SshTransport
 		protected internal void T()
 		{
 			if (maxTransferRate <= 0 || cod == 0) return;
-			long elapsed = ArrayUtil.U() - cod;
+			long elapsed = ArrayUtil.NowMillis() - cod;
 			long due = coa * 1000 / maxTransferRate;
 			if (due > elapsed && due - elapsed < 10000) Thread.Sleep((int)(due - elapsed));
 			coa = 0;
@@ -385,7 +385,7 @@ namespace SshTransport
 		/// <summary>Paces the sender (count bytes just went out).</summary>
 		public void S(int count) { if (count == 0) Thread.Sleep(0); }
 		/// <summary>Starts the timed wait.</summary>
-		public void H() { k = ArrayUtil.U(); f = bzh != null; }
+		public void H() { k = ArrayUtil.NowMillis(); f = bzh != null; }
 		/// <summary>Whether the built-in TLS is chosen (no platform provider).</summary>
 		public bool l() { return !byw; }
 		public int m() { return bzd; }
@@ -402,7 +402,7 @@ namespace SshTransport
 
 		private void CheckTimeout()
 		{
-			if (bzd > 0 && k != 0L && ArrayUtil.U() - k > bzd * M)
+			if (bzd > 0 && k != 0L && ArrayUtil.NowMillis() - k > bzd * M)
 			{
 				k = 0L;
 				throw new ConnectionException(301, "Timeout.");
@@ -413,17 +413,17 @@ namespace SshTransport
 		public void LC(int count) { lock (bza) Monitor.PulseAll(bza); }
 		public void LR() { lock (bza) Monitor.PulseAll(bza); }
 		/// <summary>The connection is up: the idle clock starts.</summary>
-		public void q() { bzg = ArrayUtil.U(); }
+		public void q() { bzg = ArrayUtil.NowMillis(); }
 		public void LS() { bze = true; }
 		/// <summary>Whether a timed wait also runs the queued events (f).</summary>
 		public void O(bool value) { f = value; }
 		public void Lo() { bze = false; bzg = 0L; }
 		/// <summary>Records the error of the operation (null clears it).</summary>
-		public void O(Exception error) { e = error == null ? null : error as ConnectionException ?? new ConnectionException(error, 0, ConnectionException.T(error)); }
+		public void O(Exception error) { e = error == null ? null : error as ConnectionException ?? new ConnectionException(error, 0, ConnectionException.GetMessage(error)); }
 		/// <summary>Raises an error event for the error.</summary>
 		public void j(ConnectionException error) { if (error != null) ReportError(error.O(), error.y()); }
 		/// <summary>Trace of bytes that came in (1) or went out.</summary>
-		public void E(int direction, byte[] data, int offset, int count) { bzg = ArrayUtil.U(); }
+		public void E(int direction, byte[] data, int offset, int count) { bzg = ArrayUtil.NowMillis(); }
 		public string T() { return uiCulture; }
 		public string c() { return culture; }
 
@@ -534,12 +534,12 @@ namespace SshTransport
 	}
 
 	/// <summary>A certificate of the TLS layer: CK has a private key, Cu its native handle, i its encoding.</summary>
-	internal class Certificate2
+	internal class TlsCertificate
 	{
 		internal readonly X509Certificate2 Certificate;
 
-		public Certificate2(byte[] encoded) { Certificate = encoded == null || encoded.Length == 0 ? null : new X509Certificate2(encoded); }
-		public Certificate2(X509Certificate2 certificate) { Certificate = certificate; }
+		public TlsCertificate(byte[] encoded) { Certificate = encoded == null || encoded.Length == 0 ? null : new X509Certificate2(encoded); }
+		public TlsCertificate(X509Certificate2 certificate) { Certificate = certificate; }
 
 		public bool CK() { return Certificate != null && Certificate.HasPrivateKey; }
 		public IntPtr Cu() { return Certificate == null ? IntPtr.Zero : Certificate.Handle; }
@@ -677,8 +677,8 @@ namespace SshTransport
 		public static string LA(string value, int start) { return value.Substring(start); }
 		public static string BN(byte[] data, int offset, int count) { return Encoding.UTF8.GetString(data, offset, count); }
 		public static string H(string value) { return value ?? ""; }
-		public static byte[] KK(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static byte[] Ki(string text) { return KK(text); }
+		public static byte[] GetUtf8Bytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
+		public static byte[] Ki(string text) { return GetUtf8Bytes(text); }
 		public static bool KP(string text) { return string.IsNullOrEmpty(text); }
 		public static string LD(byte[] data, string encoding) { return Encoding.GetEncoding(encoding).GetString(data); }
 		public static bool LM(byte[] a, byte[] b) { return q(a, b); }

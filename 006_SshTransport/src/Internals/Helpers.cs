@@ -10,8 +10,6 @@ namespace SshTransport
 	internal static class SecurityHelpers
 	{
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
-		public static bool mg(string value) { return string.IsNullOrEmpty(value); }
-		public static bool S(string value) { return string.IsNullOrEmpty(value); }
 		public static string S(string value, bool keepNull) { return value == null ? (keepNull ? null : "") : value; }
 
 		/// <summary>Connection property key of a setting name: lower case, without blanks ("Use SSL" gives "usessl").</summary>
@@ -37,14 +35,8 @@ namespace SshTransport
 			return (value != null && int.TryParse(value.Trim(), out result)) ? result : defaultValue;
 		}
 
-		/// <summary>The number a setting gives, or the default when it gives none.</summary>
-		public static int nQ(string value, int defaultValue) { return ParseInt(value, defaultValue); }
-
-		/// <summary>The true/false a setting gives, or the default when it gives none.</summary>
-		public static bool nU(string value, bool defaultValue) { return ParseBool(value, defaultValue); }
-
 		/// <summary>The parts of a text between separators, trimmed; null for null text.</summary>
-		public static string[] nz(string value, string separator)
+		public static string[] SplitTrimmed(string value, string separator)
 		{
 			if (value == null) return null;
 			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
@@ -53,11 +45,10 @@ namespace SshTransport
 		}
 
 		/// <summary>Formats a template with {0}-style placeholders.</summary>
-		public static string iK(string template, string[] args) { return args == null ? template : string.Format(template, args); }
+		public static string FormatTemplate(string template, string[] args) { return args == null ? template : string.Format(template, args); }
 
-		/// <summary>Message of an exception.</summary>
 		/// <summary>Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); if not, its plain text goes to the buffer.</summary>
-		public static bool ig(string pattern, TextBuffer buffer)
+		public static bool HasLikeWildcard(string pattern, TextBuffer buffer)
 		{
 			if (pattern == null) return false;
 			StringBuilder text = new StringBuilder();
@@ -73,7 +64,7 @@ namespace SshTransport
 		}
 
 		/// <summary>The regular expression of a LIKE pattern ('%' any text, '_' one character, '\' escapes).</summary>
-		public static string mC(string pattern)
+		public static string LikeToRegex(string pattern)
 		{
 			StringBuilder regex = new StringBuilder("^");
 			for (int i = 0; i < pattern.Length; i++)
@@ -87,26 +78,26 @@ namespace SshTransport
 			return regex.Append('$').ToString();
 		}
 
-		public static string[] ie(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
-		public static string mS(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+		public static string[] Split(string value, char separator) { return value == null ? new string[0] : value.Split(separator); }
+		public static string ToInvariantString(object value) { return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
 
-		public static string RK(Exception ex) { return ex == null ? "" : ex.Message; }
+		public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 
 		/// <summary>Stack trace of an exception.</summary>
-		public static string Ri(Exception ex) { return ex == null ? "" : ex.StackTrace; }
+		public static string GetStackTrace(Exception ex) { return ex == null ? "" : ex.StackTrace; }
 
 		/// <summary>Waits on the lock (held by the caller) for the given seconds, or until pulsed; 0 waits until pulsed.</summary>
-		public static void iL(object syncRoot, int timeout)
+		public static void Wait(object syncRoot, int timeout)
 		{
 			if (timeout > 0) Monitor.Wait(syncRoot, timeout * 1000);
 			else Monitor.Wait(syncRoot);
 		}
 
 		/// <summary>Wakes every thread waiting on the lock (held by the caller).</summary>
-		public static void RB(object syncRoot) { Monitor.PulseAll(syncRoot); }
+		public static void PulseAll(object syncRoot) { Monitor.PulseAll(syncRoot); }
 
 		/// <summary>Bytes of a certificate setting: the file's bytes when it names a file, else the text's.</summary>
-		public static byte[] mB(string value)
+		public static byte[] ReadSettingBytes(string value)
 		{
 			if (string.IsNullOrEmpty(value)) return null;
 			if (System.IO.File.Exists(value)) return System.IO.File.ReadAllBytes(value);
@@ -114,7 +105,7 @@ namespace SshTransport
 		}
 
 		/// <summary>True when name matches the pattern, where '*' stands for any text and '?' for one character.</summary>
-		public static bool np(string pattern, string name)
+		public static bool MatchesWildcard(string pattern, string name)
 		{
 			if (name == null) return false;
 			string regex = "^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("\\*", ".*").Replace("\\?", ".") + "$";
@@ -123,25 +114,23 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Substring and comparison helpers: b takes [start, end), U the rest from start, E compares
-	/// ignoring case.
+	/// Substring and comparison helpers: SubstringBetween takes [start, end), SubstringFrom the
+	/// rest from start, EqualsIgnoreCase compares ignoring case.
 	/// </summary>
 	internal static class PathHelpers
 	{
-		public static string b(string value, int start, int end) { return value.Substring(start, end - start); }
-		public static string U(string value, int start) { return value.Substring(start); }
-		public static bool E(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool EqualsIgnoreCase(string a, string b) { return E(a, b); }
-		public static bool Matches(string a, string b) { return E(a, b); }
+		public static string SubstringBetween(string value, int start, int end) { return value.Substring(start, end - start); }
+		public static string SubstringFrom(string value, int start) { return value.Substring(start); }
+		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 	}
 
 	/// <summary>
-	/// O copies array ranges; U gives the current time in milliseconds.
+	/// Copy copies array ranges; NowMillis gives the current time in milliseconds.
 	/// </summary>
 	internal static class ArrayUtil
 	{
-		public static void O(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
-		public static long U() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+		public static void Copy(byte[] source, int sourceIndex, byte[] target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static long NowMillis() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
 	internal static partial class CryptoUtil
@@ -184,8 +173,7 @@ namespace SshTransport
 		public string y() { return Message; }
 
 		/// <summary>Message of an exception, as shown in logs and errors.</summary>
-		public static string T(Exception ex) { return ex == null ? "" : ex.Message; }
-		public static string GetMessage(Exception ex) { return T(ex); }
+		public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 	}
 
 	/// <summary>Log levels passed to ILogger.Log.</summary>
@@ -200,14 +188,14 @@ namespace SshTransport
 	/// <summary>
 	/// Appends log entries to a file; P opens the sink for a file name, G writes one entry.
 	/// </summary>
-	internal class LogSink2
+	internal class LogFileSink
 	{
 		private string path;
 
-		public static LogSink2 P(string path, int level, string target)
+		public static LogFileSink P(string path, int level, string target)
 		{
 			if (string.IsNullOrEmpty(path)) return null;
-			LogSink2 sink = new LogSink2();
+			LogFileSink sink = new LogFileSink();
 			sink.path = path;
 			return sink;
 		}

@@ -29,9 +29,9 @@ namespace SshTransport
 		/// <summary>Whether the provider's SQL keywords (ProviderConfig.GetKeywords) name a capability.</summary>
 		public bool MR(string capability)
 		{
-			foreach (string keyword in SecurityHelpers.ie(ProviderConfig.GetKeywords(), ','))
+			foreach (string keyword in SecurityHelpers.Split(ProviderConfig.GetKeywords(), ','))
 			{
-				if (PathHelpers.E(keyword.Trim(), capability)) return true;
+				if (PathHelpers.EqualsIgnoreCase(keyword.Trim(), capability)) return true;
 			}
 			return false;
 		}
@@ -55,7 +55,7 @@ namespace SshTransport
 			TableSet tables = new TableSet();
 			foreach (TableInfo info in Named(GetAccess().GetTables(catalog, schema, table), table))
 			{
-				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string type) { return PathHelpers.E(type, info.GetTableType()); }) < 0) continue;
+				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string type) { return PathHelpers.EqualsIgnoreCase(type, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
 			if (options != null && options.K) tables.U();
@@ -73,7 +73,7 @@ namespace SshTransport
 		/// <summary>The items of the name given (the data access lists every table or procedure of the database).</summary>
 		private static T[] Named<T>(T[] items, string name, Func<T, string> nameOf)
 		{
-			return name == null ? items : Array.FindAll(items, delegate(T info) { return PathHelpers.E(nameOf(info), name); });
+			return name == null ? items : Array.FindAll(items, delegate(T info) { return PathHelpers.EqualsIgnoreCase(nameOf(info), name); });
 		}
 
 		/// <summary>The tables and then the views.</summary>
@@ -154,7 +154,7 @@ namespace SshTransport
 		public static void Apply<T>(List<T> items, string pattern, Func<T, string> field)
 		{
 			if (pattern == null) return;
-			string regex = SecurityHelpers.mC(pattern);
+			string regex = SecurityHelpers.LikeToRegex(pattern);
 			items.RemoveAll(delegate(T item) { return !LikeMatcher.i(field(item), regex); });
 		}
 	}
@@ -203,11 +203,11 @@ namespace SshTransport
 	internal sealed class TransactionBatch
 	{
 		private readonly SqlTable table;
-		private readonly ParameterCollection<ColumnMeta> results;
+		private readonly ParameterCollection<MetadataRow> results;
 		private readonly string batchId;
 		private readonly SqlParser query;
 
-		public TransactionBatch(SqlTable table, ParameterCollection<ColumnMeta> results, string batchId, SqlParser query)
+		public TransactionBatch(SqlTable table, ParameterCollection<MetadataRow> results, string batchId, SqlParser query)
 		{
 			this.table = table;
 			this.results = results;
@@ -216,7 +216,7 @@ namespace SshTransport
 		}
 
 		public SqlTable U() { return table; }
-		public ParameterCollection<ColumnMeta> V() { return results; }
+		public ParameterCollection<MetadataRow> V() { return results; }
 		public string H() { return batchId; }
 		public SqlParser f() { return query; }
 	}
@@ -267,7 +267,7 @@ namespace SshTransport
 	/// <summary>Makes a row of a metadata table.</summary>
 	internal static class RowFactory
 	{
-		public static ColumnMeta y() { return new ColumnMeta(); }
+		public static MetadataRow Create() { return new MetadataRow(); }
 	}
 
 	/// <summary>The values of a row by place, with the map from lower-case column name to place.</summary>
@@ -297,14 +297,14 @@ namespace SshTransport
 	}
 
 	/// <summary>A row of a metadata table made from values by place (sys_tablesviews).</summary>
-	internal sealed class RowProxy : ColumnMeta
+	internal sealed class RowProxy : MetadataRow
 	{
 		public RowProxy(MetadataRowSource source, bool readOnly)
 		{
 			foreach (System.Collections.DictionaryEntry entry in source.Values.Map)
 			{
 				int place = Convert.ToInt32(entry.Value, CultureInfo.InvariantCulture);
-				if (place < source.Values.Values.Count) oo(source.Prefix + entry.Key, source.Values.Values[place]);
+				if (place < source.Values.Values.Count) SetValue(source.Prefix + entry.Key, source.Values.Values[place]);
 			}
 		}
 	}
@@ -359,27 +359,28 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The columns of the metadata tables: d makes one from its description (catalog, schema,
+	/// The columns of the metadata tables: Create makes one from its description (catalog, schema,
 	/// table, name, size, ordinal, type name, key, nullable, hidden, description, reference,
-	/// default, read-only, extra, auto-increment), I one with extra information; c reads the
-	/// PseudoColumns setting ("table=column,...") for a table and D tells whether it names a column.
+	/// default, read-only, extra, auto-increment), CreateWithExtraInfo one with extra information;
+	/// GetPseudoColumns reads the PseudoColumns setting ("table=column,...") for a table and
+	/// NamesColumn tells whether it names a column.
 	/// </summary>
 	internal static class ColumnDefinitionFactory
 	{
-		public static ColumnInfo d(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+		public static ColumnInfo Create(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement)
 		{
 			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), SecurityHelpers.ParseInt(size, 0), 0, 0, typeName,
 				false, false, SecurityHelpers.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
-		public static ColumnInfo I(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
+		public static ColumnInfo CreateWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement,
 			bool isDbGenerated, object source, NameMap extraInfo)
 		{
 			global::SharePointProvider.RequestParameters values = new global::SharePointProvider.RequestParameters();
 			if (extraInfo != null) foreach (System.Collections.DictionaryEntry entry in extraInfo) values.Add((string)entry.Key, entry.Value);
-			return d(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
+			return Create(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
 		}
 
 		private static int DataType(string typeName)
@@ -397,23 +398,23 @@ namespace SshTransport
 			}
 		}
 
-		public static ParameterCollection<string> c(string setting, string table)
+		public static ParameterCollection<string> GetPseudoColumns(string setting, string table)
 		{
 			ParameterCollection<string> columns = new ParameterCollection<string>();
-			if (SecurityHelpers.mg(setting)) return columns;
+			if (SecurityHelpers.IsNullOrEmpty(setting)) return columns;
 			foreach (string item in setting.Split(','))
 			{
 				int eq = item.IndexOf('=');
 				if (eq <= 0) continue;
 				string name = item.Substring(0, eq).Trim();
-				if (name == "*" || PathHelpers.E(name, table)) columns.Add(item.Substring(eq + 1).Trim());
+				if (name == "*" || PathHelpers.EqualsIgnoreCase(name, table)) columns.Add(item.Substring(eq + 1).Trim());
 			}
 			return columns;
 		}
 
-		public static bool D(ParameterCollection<string> columns, string column)
+		public static bool NamesColumn(ParameterCollection<string> columns, string column)
 		{
-			foreach (string name in columns) if (name == "*" || PathHelpers.E(name, column)) return true;
+			foreach (string name in columns) if (name == "*" || PathHelpers.EqualsIgnoreCase(name, column)) return true;
 			return false;
 		}
 	}
@@ -467,7 +468,7 @@ namespace SshTransport
 			for (int i = 0; i < parameters.Size(); i++)
 			{
 				QueryParameter parameter = parameters.Get(i);
-				if (parameter != null && PathHelpers.E(parameter.GetName().TrimStart('@'), wanted)) return parameter;
+				if (parameter != null && PathHelpers.EqualsIgnoreCase(parameter.GetName().TrimStart('@'), wanted)) return parameter;
 			}
 			return null;
 		}
@@ -529,7 +530,7 @@ namespace SshTransport
 	{
 		private readonly ColumnInfo[] columns;
 
-		public ResultSetWrapper(ParameterCollection<ColumnMeta> rows, EvdeFen.Sql.SqlStatement statement, DataConnectionHandle connection, ResultSetContext context) : base(rows, -1)
+		public ResultSetWrapper(ParameterCollection<MetadataRow> rows, EvdeFen.Sql.SqlStatement statement, DataConnectionHandle connection, ResultSetContext context) : base(rows, -1)
 		{
 			SqlQueryStatement select = (SqlQueryStatement)statement;
 			ColumnInfoSet all = new ColumnInfoSet(new MySqlMetadataAccess(connection).GetColumns(null, null, select.GetTableName()));

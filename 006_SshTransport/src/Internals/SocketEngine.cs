@@ -9,33 +9,33 @@ using EvdeFen.Sql;
 namespace SshTransport
 {
 	/// <summary>
-	/// A transport under SocketFacade: a plain TCP connection (TcpConnection2) or an SSH channel
+	/// A transport under SocketFacade: a plain TCP connection (TcpChannel) or an SSH channel
 	/// (SshChannel).
 	/// </summary>
 	internal interface IConnection
 	{
 		void SetTarget(string host);
 		void SetPort(int port);
-		string GetStringOption(string property);
+		string Config(string property);
 		void SetTimeoutMs(int timeout);
-		void ConfigureForward(int optionCode, string optionTag, string optionType, string optionValue);
+		void SetSslClientCert(int storeType, string store, string password, string subject);
 		void LoadServerCertificate(string trustedCertsFile);
 		void SetLogger(ILogger log);
 		void SetConnectionName(string value);
 		void SetDataSink(IDataSink sink);
 		void Send(byte[] data);
-		void SetConfigValue(string settingFile);
-		void SetStringSetting(string userName);
-		void SetIntSetting(int timeout);
-		void SetKeyValue(string config);
-		void SetCommand(string interruptibley);
-		void SetIntValue(int sessionLifetime);
+		void SetSslStartMode(string mode);
+		void SetFirewallHost(string firewallHost);
+		void SetFirewallPort(int firewallPort);
+		void SetFirewallUser(string firewallUser);
+		void SetFirewallPassword(string firewallPassword);
+		void SetFirewallType(int firewallType);
 		bool IsConnected();
-		void SetEnabledFlag(bool interruptible);
+		void SetConnected(bool connect);
 		void Flush();
-		int GetCount();
-		void Disconnect();
-		int GetStatus();
+		int GetTimeout();
+		void StartSsl();
+		int GetSentLength();
 		void Initialize();
 	}
 
@@ -65,7 +65,7 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The TCP client under TcpConnection2: connects to the remote host and port (P(true)), directly
+	/// The TCP client under TcpChannel: connects to the remote host and port (P(true)), directly
 	/// or through a firewall (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5), sends
 	/// (m, k), hands every block it receives to the listener's OnDataIn from a reader thread, and
 	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (x), using the

@@ -43,7 +43,7 @@ namespace SshTransport
 		/// <summary>The client key: store type, store (a file or the key itself), password, subject.</summary>
 		public void P(int storeType, string store, string password, string subject)
 		{
-			session.SetCertificate(new HostKey(storeType, SecurityHelpers.mB(store), password, subject));
+			session.SetCertificate(new HostKey(storeType, SecurityHelpers.ReadSettingBytes(store), password, subject));
 		}
 
 		public void Mw(int value) { timeout = value; }
@@ -90,7 +90,7 @@ namespace SshTransport
 		}
 
 		public void O(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
-		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.K(data, offset, length)); }
+		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.CopyRange(data, offset, length)); }
 
 		/// <summary>Closes a channel.</summary>
 		public void Mc(string channel)

@@ -48,13 +48,13 @@ namespace SshTransport
 	/// A public key as SshClientSession compares them (Equals on the key's SSH blob); the key
 	/// materials derive from it.
 	/// </summary>
-	internal abstract class nKg
+	internal abstract class PublicKeyMaterial
 	{
 		internal byte[] Blob;
 
 		public override bool Equals(object other)
 		{
-			nKg key = other as nKg;
+			PublicKeyMaterial key = other as PublicKeyMaterial;
 			return key != null && ByteUtil.q(Blob, key.Blob);
 		}
 
@@ -62,7 +62,7 @@ namespace SshTransport
 	}
 
 	/// <summary>RSA public key: xu modulus, xR public exponent.</summary>
-	internal class RsaPublicKeyMaterial : nKg
+	internal class RsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Modulus, Exponent;
 		public BigNumber xu() { return Modulus; }
@@ -99,7 +99,7 @@ namespace SshTransport
 	}
 
 	/// <summary>DSA public key: xB y, xk the domain.</summary>
-	internal class DsaPublicKeyMaterial : nKg
+	internal class DsaPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal BigNumber Y;
 		internal DsaParameters Domain;
@@ -117,7 +117,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Elliptic-curve public key (NIST curve index and point).</summary>
-	internal class EcPublicKeyMaterial : nKg
+	internal class EcPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal int Curve;
 		internal byte[] X, Y;
@@ -131,7 +131,7 @@ namespace SshTransport
 	}
 
 	/// <summary>Edwards-curve public key (ssh-ed25519).</summary>
-	internal class EdPublicKeyMaterial : nKg
+	internal class EdPublicKeyMaterial : PublicKeyMaterial
 	{
 		internal byte[] Key;
 	}
@@ -247,7 +247,7 @@ namespace SshTransport
 			try { signer.Init(false, Point(key)); }
 			catch (ArgumentException) { return false; }
 			HashAlgorithm hash = key.U == 0 ? (HashAlgorithm)SHA256.Create() : key.U == 1 ? (HashAlgorithm)SHA384.Create() : SHA512.Create();
-			return signer.VerifySignature(hash.ComputeHash(data), new BigInteger(1, ByteUtil.K(signature, 0, size)), new BigInteger(1, ByteUtil.K(signature, size, size)));
+			return signer.VerifySignature(hash.ComputeHash(data), new BigInteger(1, ByteUtil.CopyRange(signature, 0, size)), new BigInteger(1, ByteUtil.CopyRange(signature, size, size)));
 		}
 	}
 
@@ -277,8 +277,8 @@ namespace SshTransport
 	{
 		public static void T(EcdsaKey key, SshPacket blob)
 		{
-			blob.Yn("ssh-ed25519");
-			blob.YE(key.B);
+			blob.WriteString("ssh-ed25519");
+			blob.WriteBinaryString(key.B);
 		}
 	}
 
@@ -288,9 +288,9 @@ namespace SshTransport
 		public static void y(EcdsaKey key, SshPacket blob)
 		{
 			string curve = key.U == 0 ? "nistp256" : key.U == 1 ? "nistp384" : "nistp521";
-			blob.Yn("ecdsa-sha2-" + curve);
-			blob.Yn(curve);
-			blob.YE(key.K(false));
+			blob.WriteString("ecdsa-sha2-" + curve);
+			blob.WriteString(curve);
+			blob.WriteBinaryString(key.K(false));
 		}
 	}
 
@@ -303,14 +303,14 @@ namespace SshTransport
 	/// <summary>
 	/// A key or certificate of the SSH layer: a public key blob (store type 10, the server's host
 	/// key), an X.509 certificate (the x509v3 host keys) or the client's key from a key store
-	/// (SSHClientCert). rY gives the key type (1 RSA, 2 DSA, 3 ECDSA, 4 Ed25519), rD the public key,
-	/// rT the private key (a store's key only), rU whether there is one, f the fingerprint, z and
-	/// rr the subject and issuer.
+	/// (SSHClientCert). GetKeyType gives the key type (1 RSA, 2 DSA, 3 ECDSA, 4 Ed25519),
+	/// GetPublicKey the public key, GetPrivateKey the private key (a store's key only),
+	/// HasPrivateKey whether there is one, f the fingerprint, z and rr the subject and issuer.
 	/// </summary>
 	internal class HostKey
 	{
 		private readonly byte[] blob;
-		private readonly nKg publicKey;
+		private readonly PublicKeyMaterial publicKey;
 		private readonly int keyType;
 		private readonly string subject = "";
 		private readonly string issuer = "";
@@ -328,9 +328,9 @@ namespace SshTransport
 			if (rsa == null) throw new SshException(1032, "Only RSA X.509 host keys are supported.");
 			RSAParameters parameters = rsa.ExportParameters(false);
 			SshPacket packet = new SshPacket();
-			packet.Yn("ssh-rsa");
-			packet.YE(new BigNumber(1, parameters.Exponent).P());
-			packet.YE(new BigNumber(1, parameters.Modulus).P());
+			packet.WriteString("ssh-rsa");
+			packet.WriteBinaryString(new BigNumber(1, parameters.Exponent).P());
+			packet.WriteBinaryString(new BigNumber(1, parameters.Modulus).P());
 			blob = packet.O();
 			publicKey = ReadBlob(blob, out keyType);
 		}
@@ -405,34 +405,34 @@ namespace SshTransport
 			return null;
 		}
 
-		private static nKg ReadBlob(byte[] data, out int type)
+		private static PublicKeyMaterial ReadBlob(byte[] data, out int type)
 		{
 			SshPacket reader = new SshPacket(data);
-			string algorithm = reader.xy();
-			nKg key;
+			string algorithm = reader.ReadString();
+			PublicKeyMaterial key;
 			if (algorithm == "ssh-rsa")
 			{
 				RsaPublicKeyMaterial rsa = new RsaPublicKeyMaterial();
-				rsa.Exponent = new BigNumber(reader.xr());
-				rsa.Modulus = new BigNumber(reader.xr());
+				rsa.Exponent = new BigNumber(reader.ReadBinaryString());
+				rsa.Modulus = new BigNumber(reader.ReadBinaryString());
 				key = rsa; type = 1;
 			}
 			else if (algorithm == "ssh-dss")
 			{
 				DsaPublicKeyMaterial dsa = new DsaPublicKeyMaterial();
 				dsa.Domain = new DsaParameters();
-				dsa.Domain.P = new BigNumber(reader.xr());
-				dsa.Domain.Q = new BigNumber(reader.xr());
-				dsa.Domain.G = new BigNumber(reader.xr());
-				dsa.Y = new BigNumber(reader.xr());
+				dsa.Domain.P = new BigNumber(reader.ReadBinaryString());
+				dsa.Domain.Q = new BigNumber(reader.ReadBinaryString());
+				dsa.Domain.G = new BigNumber(reader.ReadBinaryString());
+				dsa.Y = new BigNumber(reader.ReadBinaryString());
 				key = dsa; type = 2;
 			}
 			else if (algorithm.StartsWith("ecdsa-sha2-nistp"))
 			{
 				EcPublicKeyMaterial ec = new EcPublicKeyMaterial();
-				string curve = reader.xy();
+				string curve = reader.ReadString();
 				ec.Curve = curve == "nistp256" ? 0 : curve == "nistp384" ? 1 : 2;
-				byte[] point = reader.xr();
+				byte[] point = reader.ReadBinaryString();
 				ec.X = new byte[CurveHelper.G(ec.Curve)];
 				ec.Y = new byte[CurveHelper.G(ec.Curve)];
 				CurveHelper.O(point, ref ec.X, ref ec.Y);
@@ -441,7 +441,7 @@ namespace SshTransport
 			else if (algorithm == "ssh-ed25519")
 			{
 				EdPublicKeyMaterial ed = new EdPublicKeyMaterial();
-				ed.Key = reader.xr();
+				ed.Key = reader.ReadBinaryString();
 				key = ed; type = 4;
 			}
 			else
@@ -452,10 +452,10 @@ namespace SshTransport
 			return key;
 		}
 
-		public int rY() { return keyType; }
-		public nKg rD() { return publicKey; }
-		public object rT() { return PrivateMaterial(); }
-		public bool rU() { return privateKey != null; }
+		public int GetKeyType() { return keyType; }
+		public PublicKeyMaterial GetPublicKey() { return publicKey; }
+		public object GetPrivateKey() { return PrivateMaterial(); }
+		public bool HasPrivateKey() { return privateKey != null; }
 		public bool re() { return encoded == null; }
 		public IntPtr rK() { return IntPtr.Zero; }
 		public string z() { return subject; }

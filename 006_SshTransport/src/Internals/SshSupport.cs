@@ -6,17 +6,17 @@ using System.Threading;
 namespace SshTransport
 {
 	/// <summary>
-	/// Text, list and byte helpers of the SSH layer: name lists (b, f, JO split; dd, V, r join),
-	/// case-insensitive names (JS), big-endian numbers (j, JV read; w, GL, Ge write), array ranges
-	/// (K), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
+	/// Text, list and byte helpers of the SSH layer: name lists (b, f, SplitList split; Join, V, r
+	/// join), case-insensitive names (EqualsIgnoreCase), big-endian numbers (j, JV read; w, GL, Ge
+	/// write), array ranges (CopyRange), hex (A), base64 (c, Gr), UTF-8 (Gq, GO) and the clock (G).
 	/// </summary>
 	internal static partial class ByteUtil
 	{
-		public static bool JS(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool Gy(string value) { return string.IsNullOrEmpty(value); }
+		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 
 		/// <summary>Splits a name list at the separator; an empty text gives no names.</summary>
-		public static string[] JO(string value, string separator)
+		public static string[] SplitList(string value, string separator)
 		{
 			if (string.IsNullOrEmpty(value)) return new string[0];
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
@@ -39,8 +39,8 @@ namespace SshTransport
 			return (string[])result.ToArray(typeof(string));
 		}
 
-		public static string dd(string[] values, string separator) { return values == null ? "" : string.Join(separator, values); }
-		public static string V(string separator, string[] values) { return dd(values, separator); }
+		public static string Join(string[] values, string separator) { return values == null ? "" : string.Join(separator, values); }
+		public static string V(string separator, string[] values) { return Join(values, separator); }
 
 		/// <summary>Joins count parts from start with the separator.</summary>
 		public static string r(string separator, string[] values, int start, int count)
@@ -51,7 +51,7 @@ namespace SshTransport
 		/// <summary>True when the list holds the name.</summary>
 		public static bool Jr(string[] values, string name)
 		{
-			foreach (string value in values) if (JS(value, name)) return true;
+			foreach (string value in values) if (EqualsIgnoreCase(value, name)) return true;
 			return false;
 		}
 
@@ -59,7 +59,7 @@ namespace SshTransport
 		public static string JU(string value, int start) { return value.Substring(start); }
 		public static long z(string value) { return long.Parse(value.Trim()); }
 
-		public static byte[] K(byte[] data, int offset, int count)
+		public static byte[] CopyRange(byte[] data, int offset, int count)
 		{
 			byte[] result = new byte[count];
 			Array.Copy(data, offset, result, 0, count);
@@ -129,23 +129,23 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Hashtable and lock helpers: n puts, i gets, G walks the keys; j wakes the threads waiting on a
-	/// lock the caller holds.
+	/// Hashtable and lock helpers: Put puts, Get gets, GetKeys walks the keys, Enumerate walks a
+	/// collection; PulseAll wakes the threads waiting on a lock the caller holds.
 	/// </summary>
 	internal static class CollectionUtil
 	{
-		public static void n(Hashtable table, object key, object value) { table[key] = value; }
-		public static object i(Hashtable table, object key) { return key == null ? null : table[key]; }
-		public static IEnumerator G(Hashtable table) { return new ArrayList(table.Keys).GetEnumerator(); }
-		public static IEnumerator T(ICollection values) { return new ArrayList(values).GetEnumerator(); }
-		public static void j(object syncRoot) { Monitor.PulseAll(syncRoot); }
+		public static void Put(Hashtable table, object key, object value) { table[key] = value; }
+		public static object Get(Hashtable table, object key) { return key == null ? null : table[key]; }
+		public static IEnumerator GetKeys(Hashtable table) { return new ArrayList(table.Keys).GetEnumerator(); }
+		public static IEnumerator Enumerate(ICollection values) { return new ArrayList(values).GetEnumerator(); }
+		public static void PulseAll(object syncRoot) { Monitor.PulseAll(syncRoot); }
 	}
 
-	/// <summary>Array copy (i) and the millisecond clock (r).</summary>
+	/// <summary>Array copy (Copy) and the millisecond clock (UnixTimeMillis).</summary>
 	internal static class BufferCopy
 	{
-		public static void i(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
-		public static long r() { return ByteUtil.G(); }
+		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
+		public static long UnixTimeMillis() { return ByteUtil.G(); }
 	}
 
 	/// <summary>
@@ -160,28 +160,28 @@ namespace SshTransport
 		public static bool L = false;
 	}
 
-	/// <summary>Wildcard match: K(value, pattern) where '*' stands for any text and '?' for one character.</summary>
-	internal static class ndX
+	/// <summary>Wildcard match: Matches(value, pattern) where '*' stands for any text and '?' for one character.</summary>
+	internal static class WildcardMatcher
 	{
-		public static bool K(string value, string pattern) { return SecurityHelpers.np(pattern, value); }
+		public static bool Matches(string value, string pattern) { return SecurityHelpers.MatchesWildcard(pattern, value); }
 	}
 
 	/// <summary>
-	/// Error of the SSH layer with its code (G); b and j give the code and message of any
-	/// exception.
+	/// Error of the SSH layer with its code (G); GetCode and GetMessage give the code and message of
+	/// any exception.
 	/// </summary>
 	internal class SshException : Exception
 	{
 		private readonly int code;
 
 		public SshException(int code, string message) : base(message) { this.code = code; }
-		public SshException(Exception cause) : this(cause, b(cause), j(cause)) { }
+		public SshException(Exception cause) : this(cause, GetCode(cause), GetMessage(cause)) { }
 		public SshException(Exception cause, int code, string message) : base(message, cause) { this.code = code; }
 
 		public int G() { return code; }
 
-		public static int b(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
-		public static string j(Exception error) { return error == null ? "" : error.Message; }
+		public static int GetCode(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
+		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
 	}
 
 	/// <summary>
@@ -252,18 +252,18 @@ namespace SshTransport
 	/// A point in time with its offset, read from "yyyyMMddHHmmss+hh:mm": A adds seconds, X formats
 	/// it (in UTC).
 	/// </summary>
-	internal sealed class nty
+	internal sealed class TimeStamp
 	{
 		private readonly DateTimeOffset time;
 
-		public nty(string text)
+		public TimeStamp(string text)
 		{
 			time = DateTimeOffset.ParseExact(text, "yyyyMMddHHmmsszzz", System.Globalization.CultureInfo.InvariantCulture);
 		}
 
-		private nty(DateTimeOffset time) { this.time = time; }
+		private TimeStamp(DateTimeOffset time) { this.time = time; }
 
-		public nty A(int seconds) { return new nty(time.AddSeconds(seconds)); }
+		public TimeStamp A(int seconds) { return new TimeStamp(time.AddSeconds(seconds)); }
 		public string X(string format) { return time.UtcDateTime.ToString(format, System.Globalization.CultureInfo.InvariantCulture); }
 	}
 

@@ -6,7 +6,7 @@ namespace SshTransport {
 /// One tunnel channel: local and remote flow-control windows, buffering of incoming data and
 /// end-of-data and close messages.
 /// </summary>
-internal sealed class SshChannel2 : ChannelBase {
+internal sealed class SshSessionChannel : ChannelBase {
   public long GetByteCounter() { return byteCounter; }
   public void SetByteCounter(long byteCounter) { this.byteCounter = byteCounter; }
 
@@ -35,7 +35,7 @@ internal sealed class SshChannel2 : ChannelBase {
           pendingBuffer.G();
         }
         buffer.T();
-        buffer.YE(data);
+        buffer.WriteBinaryString(data);
         buffer.y();
         if (this.transport != null) {
           this.transport.OnChannelData(this, buffer);
@@ -69,7 +69,7 @@ internal sealed class SshChannel2 : ChannelBase {
   private int channelFlags = 0;
   private long byteCounter = 0;
   private int pendingRequests = 0, exitStatus = 0;
-  internal SshChannel2(SshTransportBase ch, string type, string data) {
+  internal SshSessionChannel(SshTransportBase ch, string type, string data) {
     this.transport = ch;
     this.channelType = type;
     this.channelArgs = data;
@@ -85,7 +85,7 @@ internal sealed class SshChannel2 : ChannelBase {
     this.remoteWindow = remoteWindowSize;
   }
   public byte[] GetChannelData() { return channelData; }
-  public void SetChannelData(byte[] d, int start, int length) { this.channelData = ByteUtil.K(d, start, length); }
+  public void SetChannelData(byte[] d, int start, int length) { this.channelData = ByteUtil.CopyRange(d, start, length); }
   public string GetChannelType() { return this.channelType; }
   public string GetChannelArgs() { return this.channelArgs; }
   public int GetLocalId() { return this.localId; }
@@ -154,7 +154,7 @@ internal sealed class SshChannel2 : ChannelBase {
       this.transport = null;
       this.closeSent = true;
       SshPacket buffer = SshTransportBase.CreatePacket(97);
-      buffer.JK(this.remoteId);
+      buffer.WriteUInt32(this.remoteId);
       if (c.to())
         c.SendPacket(buffer);
     }
@@ -165,7 +165,7 @@ internal sealed class SshChannel2 : ChannelBase {
   public void SendEof() {
     if (!this.eofSent && this.transport != null) {
       SshPacket buffer = SshTransportBase.CreatePacket(96);
-      buffer.JK(this.remoteId);
+      buffer.WriteUInt32(this.remoteId);
       if (this.transport.to()) {
         this.transport.SendPacket(buffer);
       }
