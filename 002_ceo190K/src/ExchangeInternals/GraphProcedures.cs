@@ -43,7 +43,7 @@ namespace ceo190K {
 	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
 	/// URL the Graph query translator gives; each entity the service returns is published.
 	/// </summary>
-	internal abstract class gIw : VtN, IW, HV {
+	internal abstract class gIw : ODataRequestBuilder, IW, HV {
 		protected internal gVm t;
 		protected internal string table;
 

@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The request builder of the OData layer: the column helpers its query translator calls.
 	/// </summary>
-	internal partial class VtN {
+	internal partial class ODataRequestBuilder {
 		/// <summary>The name the service gives a column (its internal column name, else its name).</summary>
 		public static string m(ColumnInfo column) {
 			string name = "";

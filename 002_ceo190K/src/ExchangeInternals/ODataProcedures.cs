@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// by Vjt): each becomes a table with its real name, href, kind and content type; the service's
 	/// headers give the connection its CSRF token and OData version.
 	/// </summary>
-	internal class Vjb : VtN, IW, HV {
+	internal class Vjb : ODataRequestBuilder, IW, HV {
 		private string entityBaseUrl;
 		protected internal INb<string> seenNames = new INb<string>();
 		internal bool useSimpleNames = false;

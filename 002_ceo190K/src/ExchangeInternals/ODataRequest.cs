@@ -11,7 +11,7 @@ namespace ceo190K {
 	/// date formats f, I and Q, the OData version W); it builds key predicates (l) and publishes each
 	/// row a response gave (i) under the names of the table's columns (o).
 	/// </summary>
-	internal partial class VtN {
+	internal partial class ODataRequestBuilder {
 		protected internal IKd dcy = null;
 		protected internal IrX w = null;
 		protected internal Nb ddd = null;

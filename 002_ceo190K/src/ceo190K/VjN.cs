@@ -1,5 +1,5 @@
 namespace ceo190K {
-	internal class VjN : VtN, IW, HV {
+	internal class VjN : ODataRequestBuilder, IW, HV {
 		public void R(IKd context) {
 			this.L(context);
 			K(context);
@@ -36,7 +36,7 @@ namespace ceo190K {
 			}
 
 			m = true;
-			VtN.S(ddl, ddd, response);
+			ODataRequestBuilder.S(ddl, ddd, response);
 		}
 		protected internal bool m = false;
 	}

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vjd : VtN, IW, HV {
+	internal class Vjd : ODataRequestBuilder, IW, HV {
 		public void R(IKd context) {
 			this.L(context);
 			this.A(context);
@@ -42,8 +42,8 @@ namespace ceo190K {
 				X = w.nX("url");
 			}
 
-			refSetUrl = VtN.A(X, refTable, context, dfp);
-			fromSetUrl = VtN.A(X, fromTable, context, dfp);
+			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);
+			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
 			check = AL.fM(refTable);
 			if (!check) {
 				columns = ms.j((IDataConnection)ddd, refTable);

@@ -317,7 +317,7 @@ namespace ceo190K
             for (int index = 0; index < this.C.B(); index++)
             {
                 ColumnInfo column = this.C.N(index);
-                string columnName = VtN.m(column);
+                string columnName = ODataRequestBuilder.m(column);
                 if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
                 {
                     unselected.Add(columnName);
@@ -624,32 +624,32 @@ namespace ceo190K
             {
                 if (!AL.fM(this.i))
                 {
-                    if (VtN.x(column))
+                    if (ODataRequestBuilder.x(column))
                     {
-                        VtN.V(columnName, select, selected);
+                        ODataRequestBuilder.V(columnName, select, selected);
                     }
                     else if (this.odataVersion < 4)
                     {
-                        VtN.V(this.i + "/" + columnName, select, selected);
+                        ODataRequestBuilder.V(this.i + "/" + columnName, select, selected);
                     }
                     else
                     {
-                        VtN.V(columnName, this.dev.m, selected);
+                        ODataRequestBuilder.V(columnName, this.dev.m, selected);
                     }
                 }
                 else
                 {
-                    if (VtN.x(column))
+                    if (ODataRequestBuilder.x(column))
                     {
                         return;
                     }
 
-                    VtN.V(columnName, select, selected);
+                    ODataRequestBuilder.V(columnName, select, selected);
                 }
             }
             else if (!AL.tH(column.GetExtraInfo("other:isnavigation"), false))
             {
-                VtN.V(columnName, select, selected);
+                ODataRequestBuilder.V(columnName, select, selected);
             }
         }
 
@@ -671,7 +671,7 @@ namespace ceo190K
                 string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
                 if (!AL.fM(path))
                 {
-                    VtN.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (INb<string>)null);
+                    ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (INb<string>)null);
                 }
             }
 
@@ -1121,7 +1121,7 @@ namespace ceo190K
                     if (leftOperand.D == ms.Gl.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName());
-                        isBaseColumn = VtN.x(column);
+                        isBaseColumn = ODataRequestBuilder.x(column);
                         if (!isBaseColumn && hasNavigation)
                         {
                             if (this.dfj)
@@ -1149,7 +1149,7 @@ namespace ceo190K
                     if (rightOperand.D == ms.Gl.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetRight()).GetColumnName());
-                        isBaseColumn = VtN.x(column);
+                        isBaseColumn = ODataRequestBuilder.x(column);
                         if (!isBaseColumn && hasNavigation)
                         {
                             if (this.dfj)
@@ -1470,11 +1470,11 @@ namespace ceo190K
             {
                 if (right.D == ms.Gl.NUMERIC_CONSTANT || left.D == ms.Gl.NUMERIC_CONSTANT)
                 {
-                    dataType = VtN.j(8);
+                    dataType = ODataRequestBuilder.j(8);
                 }
                 else
                 {
-                    dataType = VtN.j(16);
+                    dataType = ODataRequestBuilder.j(16);
                 }
             }
 
@@ -2248,7 +2248,7 @@ namespace ceo190K
             ColumnInfo column = ms.A(columnName, columns);
             if (column != null)
             {
-                internalName = VtN.m(column);
+                internalName = ODataRequestBuilder.m(column);
             }
 
             return internalName;
@@ -2268,7 +2268,7 @@ namespace ceo190K
             else
             {
                 ColumnInfo info = ms.A(column.GetColumnName(), columns);
-                if ((VtN.x(info)))
+                if ((ODataRequestBuilder.x(info)))
                 {
                     path = mm(column.GetColumnName(), columns);
                 }

@@ -2,7 +2,7 @@ using System;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-    internal class VtL : VtN, IW, HV {
+    internal class VtL : ODataRequestBuilder, IW, HV {
         public void R(IKd h) {
             L(h);
             T(h);
@@ -177,14 +177,14 @@ namespace ceo190K {
                 ItP keyNames = new ItP();
                 ItP keyTypes = new ItP();
                 foreach (ColumnInfo column in columns) {
-                    String columnName = VtN.m(column);
+                    String columnName = ODataRequestBuilder.m(column);
                     if (column.GetIsKey() && !columnName.Equals("EvdeFen.Id")) {
                         if (keyNames.T() > 0) {
                             keyNames.lq(",");
                             keyTypes.lq(",");
                         }
                         keyNames.lq(columnName);
-                        keyTypes.lq(VtN.Q(column.GetDataType()));
+                        keyTypes.lq(ODataRequestBuilder.Q(column.GetDataType()));
                         keyColumns.Add(column);
                     }
                 }
@@ -221,9 +221,9 @@ namespace ceo190K {
                     try {
                         while (keys.MoveNext()) {
                             ColumnInfo keyColumn = keys.Current;
-                            String columnName = VtN.m(keyColumn);
+                            String columnName = ODataRequestBuilder.m(keyColumn);
                             if (select.IndexOf(columnName) == -1)
-                                if (!isNavigation || parentFiltered != VtN.x(keyColumn))
+                                if (!isNavigation || parentFiltered != ODataRequestBuilder.x(keyColumn))
                                     select += "," + columnName;
                         }
                     } finally {
@@ -436,7 +436,7 @@ namespace ceo190K {
                 parentName = ItW.V(tableHref, 0, tableHref.LastIndexOf('/'));
                 parentName = ItW.V(parentName, parentName.LastIndexOf('/') + 1);
             }
-            bool resolved = VtN.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
+            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
@@ -460,13 +460,13 @@ namespace ceo190K {
         }
         private static void SetParentIds(ColumnInfo[] columns, IrX parameters) {
             foreach (ColumnInfo column in columns) {
-                if (VtN.x(column))
+                if (ODataRequestBuilder.x(column))
                     parameters.yh("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
             }
         }
         private static void CollectParentKeys(ColumnInfo[] columns, INq<String, String> values, IrX parameters) {
             foreach (ColumnInfo column in columns) {
-                if (column.GetIsKey() && VtN.x(column)) {
+                if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
                     if (!AL.fM(value))
                         values.tk(column.GetColumnName(), value);
@@ -528,7 +528,7 @@ namespace ceo190K {
                 if ((AL.fM(nextPage) || !AL.fM(rabbitHole)) && result.ne()) {
                     IOH rows = (IOH)result.nt();
                     if (ddw)
-                        nextPage = VtN.L(result, w);
+                        nextPage = ODataRequestBuilder.L(result, w);
                     else {
                         if (result.nc().ContainsKey("meta:nextpage")) {
                             String link = result.nX("meta:nextpage");

@@ -2,7 +2,7 @@ namespace ceo190K {
     using EvdeFen.Sql;
     using System;
 
-    internal class Vtz : VtN, IW {
+    internal class Vtz : ODataRequestBuilder, IW {
         public void R(IKd connection) {
             this.L(connection);
             p(connection);
@@ -220,7 +220,7 @@ namespace ceo190K {
         protected internal virtual void AddEntityColumns(Vzq metadata, IKd connection, string table, VzX entity, gEs root, VzH link, string entityType) {
             if (!AL.fM(entity.k)) {
                 foreach (gEs candidate in metadata.U) {
-                    VzX baseEntity = VtN.Z(candidate, entity.k);
+                    VzX baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
                     if (baseEntity != null) {
                         AddEntityColumns(metadata, connection, table, baseEntity, root, link, entityType);
                         break;
@@ -236,7 +236,7 @@ namespace ceo190K {
 
             foreach (gEm property in entity.K) {
                 // Top-level properties start with an empty prefix and a fresh visited map.
-                y(columns, metadata, table, entity, property, "", "", true, this.ResolveTableName(VtN.bL(table)), new INq<string, bool>(), entityType);
+                y(columns, metadata, table, entity, property, "", "", true, this.ResolveTableName(ODataRequestBuilder.bL(table)), new INq<string, bool>(), entityType);
             }
 
             // Linked columns for navigation properties follow all property columns.
@@ -269,7 +269,7 @@ namespace ceo190K {
                         // A view name is the resolved parent table, an underscore and the
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
-                        viewName = VtN.bL(useSimpleNames ? AL.fi(viewName) : viewName);
+                        viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.fi(viewName) : viewName);
                         INb<Vzz> columns = new INb<Vzz>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
@@ -355,7 +355,7 @@ namespace ceo190K {
         protected internal void AddBaseTypeColumns(INb<Vzz> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
             if (!AL.fM(entity.k)) {
                 foreach (gEs root in metadata.U) {
-                    VzX baseEntity = VtN.Z(root, entity.k);
+                    VzX baseEntity = ODataRequestBuilder.Z(root, entity.k);
                     if (baseEntity != null) {
                         this.AddBaseTypeColumns(columns, metadata, table, baseEntity, null, "", "", expandComplex, columnTable, visited, entityType);
 
@@ -408,7 +408,7 @@ namespace ceo190K {
             column.f = prefix + property.u;
             // Dots in a complex prefix become underscores. Prefix "Address." plus property "City"
             // gives the column name Address_City, while f keeps Address.City.
-            column.A = this.UniqueColumnName(VtN.bL((prefix.IndexOf('.') > -1 ? prefix.Replace(".", "_") : prefix) + property.u));
+            column.A = this.UniqueColumnName(ODataRequestBuilder.bL((prefix.IndexOf('.') > -1 ? prefix.Replace(".", "_") : prefix) + property.u));
             column.I = columnTable;
             // A real key is reported as the key only when the Id pseudo-column is off, so the Id
             // column stays the only key. Field i always keeps the true key flag, and WriteColumn
@@ -523,8 +523,8 @@ namespace ceo190K {
         public void A(INb<Vzz> columns, Vzq metadata, VzO navProperty, string table, VzX entity, VzH link) {
             Vzz column = new Vzz();
             column.f = navProperty.P;
-            column.I = this.ResolveTableName(VtN.bL(table));
-            column.A = this.UniqueColumnName(VtN.bL(linkedColumnPrefix + navProperty.P));
+            column.I = this.ResolveTableName(ODataRequestBuilder.bL(table));
+            column.A = this.UniqueColumnName(ODataRequestBuilder.bL(linkedColumnPrefix + navProperty.P));
             column.dgi = false;
             column.W = navProperty.h;
             column.q = table;
@@ -799,7 +799,7 @@ namespace ceo190K {
                 dcy.Ul("other:IsValidInWhere", "true");
             }
 
-            dcy.Ul("ColumnName", VtN.bL(column.A));
+            dcy.Ul("ColumnName", ODataRequestBuilder.bL(column.A));
             dcy.Ul("IsKey", column.dgi ? "true" : "false");
             if (!column.W) {
                 dcy.Ul("IsNullable", "false");
@@ -807,7 +807,7 @@ namespace ceo190K {
 
             // Collection columns are always reported as string, whatever their element type.
             if (!column.dgj) {
-                dcy.Ul("DataTypeName", VtN.Q(column.dgd));
+                dcy.Ul("DataTypeName", ODataRequestBuilder.Q(column.dgd));
             } else {
                 dcy.Ul("DataTypeName", "string");
             }
@@ -831,7 +831,7 @@ namespace ceo190K {
             dcy.Ul("Description", column.dge);
             dcy.Ul("References", column.dgg);
 
-            string columnTable = VtN.bL(column.I);
+            string columnTable = ODataRequestBuilder.bL(column.I);
             dcy.Ul("TableName", columnTable);
             dcy.Ul("required", column.H ? "true" : "false");
 
