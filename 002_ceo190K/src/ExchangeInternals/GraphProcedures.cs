@@ -59,13 +59,13 @@ namespace ceo190K {
 			w.yh("format", "JSON");
 			w.yh("odataversion", "4.0");
 			Properties(query);
-			Vzt service = new Vzt(new IKd(w, this));
+			ODataService service = new ODataService(new IKd(w, this));
 			service.yf("4.0");
 			service.yG("JSON");
 			Send(service);
 		}
 
-		protected abstract void Send(Vzt service);
+		protected abstract void Send(ODataService service);
 
 		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
 		private void Properties(SqlParser query) {
@@ -102,7 +102,7 @@ namespace ceo190K {
 	}
 
 	internal class gIt : gIw {
-		protected override void Send(Vzt service) {
+		protected override void Send(ODataService service) {
 			string url = t.B();
 			string entitySet = table.ToLower();
 			if (!url.EndsWith("/")) {
@@ -116,14 +116,14 @@ namespace ceo190K {
 	}
 
 	internal class gIz : gIw {
-		protected override void Send(Vzt service) {
+		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
 	internal class gIO : gIw {
-		protected override void Send(Vzt service) {
+		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.W("DELETE");
 			dcy.Ul("@affectedrows", "1");

@@ -124,7 +124,7 @@ namespace ceo190K {
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
 	internal class Vjz : VjX, IW {
 		public void R(IKd context) {
-			this.C = new Vzt(context);
+			this.C = new ODataService(context);
 			this.H(context);
 			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
 		}

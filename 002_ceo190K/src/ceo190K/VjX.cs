@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class VjX {
-		protected internal Vzt C;
+		protected internal ODataService C;
 		protected internal void H(IKd context) {
 			bool check = AL.fM(context.nU("odataversion"));
 			if (!check) {

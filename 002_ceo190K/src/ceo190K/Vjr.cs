@@ -2,7 +2,7 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class Vjr : VjX, IW {
 		public void R(IKd context) {
-			this.C = new Vzt(context);
+			this.C = new ODataService(context);
 			this.H(context);
 			this.C.S();
 		}

@@ -144,7 +144,7 @@ namespace ceo190K {
     /// chosen from the content type. The readers are set up so that entries, navigation
     /// collections, etags, ids, counts and next-page links become result rows.
     /// </summary>
-    internal partial class gEI : Vzt, Vzr, Vs, VA, Vu {
+    internal partial class gEI : ODataService, Vzr, Vs, VA, Vu {
         private string fullUrl;
         /// <summary>
         /// After the first failure this field is set and every later chunk is ignored. The failure

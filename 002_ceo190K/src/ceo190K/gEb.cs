@@ -3,7 +3,7 @@ using System.Xml.XPath;
 using System;
 using ceo190K;
 namespace ceo190K {
-    internal class gEb : Vzt, Vzr, gV {
+    internal class gEb : ODataService, Vzr, gV {
         private bool includeEntityTypes;
         internal bEb B = null;
         private string currentPath = "";

@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The table Feed reader implementation
 	/// </summary>
-	internal class gEu : Vzt, Vzr, gV, Ib {
+	internal class gEu : ODataService, Vzr, gV, Ib {
 
 		/// <summary>
 		/// Receives xml parser events; te() routes chunks here only when the content type resolved

@@ -13,7 +13,7 @@ using System.Collections.ObjectModel;
 using System.Security;
 
 namespace ceo190K {
-            internal class Vzt
+            internal class ODataService
             {
                 protected internal IKd dfv;
                 protected internal INq<string, Vzz> u = new INq<string, Vzz>();
@@ -29,9 +29,9 @@ namespace ceo190K {
                 protected internal bool dgc = false;
                 private Vzq metadata = null;
                 private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
-                public Vzt() {
+                public ODataService() {
                 }
-                public Vzt(IKd options) {
+                public ODataService(IKd options) {
                     dfv = options;
                     
                     //Use Custom Date Format if Specified
