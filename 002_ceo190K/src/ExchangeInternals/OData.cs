@@ -172,10 +172,10 @@ namespace ceo190K {
 		/// An entity as an Atom entry: its id, edit link, category (namespace.type) and its properties
 		/// (the value each column is to write), leaving out the key on an update.
 		/// </summary>
-		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
+		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
 			ItP props = new ItP();
-			foreach (Vzz property in Ordered(properties, requestType)) {
+			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
@@ -189,7 +189,7 @@ namespace ceo190K {
 		/// An entity as a JSON object: its type annotation (unless excluded), its id, and its properties,
 		/// leaving out the key on an update; metadata text, when given, closes the object.
 		/// </summary>
-		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
+		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
 			ItP props = new ItP();
 			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
 				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
@@ -197,16 +197,16 @@ namespace ceo190K {
 			if (!AL.fM(entry)) {
 				props.lq((props.T() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
 			}
-			foreach (Vzz property in Ordered(properties, requestType)) {
+			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.lq((props.T() > 0 ? "," : "") + "\r\n").lq(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
-		private static List<Vzz> Ordered(INq<string, Vzz> properties, string requestType) {
-			List<Vzz> list = new List<Vzz>();
+		private static List<ODataColumn> Ordered(INq<string, ODataColumn> properties, string requestType) {
+			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
-				Vzz property = properties.E((string)key);
+				ODataColumn property = properties.E((string)key);
 				if (!(AL.tS(requestType, "update") && property.IsKey)) {
 					list.Add(property);
 				}
@@ -231,7 +231,7 @@ namespace ceo190K {
 			return Date(value, false).ToString(Net(pattern), CultureInfo.InvariantCulture);
 		}
 
-		private static string Json(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+		private static string Json(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string name = indent + Quote(property.f) + ": ";
 			if (property.T != null && property.T.Count > 0) {
 				ItP children = new ItP();
@@ -260,7 +260,7 @@ namespace ceo190K {
 			return name + Quote(value);
 		}
 
-		private static string Xml(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+		private static string Xml(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string type = property.h ?? "";
 			if (property.T != null && property.T.Count > 0) {
 				ItP children = new ItP();

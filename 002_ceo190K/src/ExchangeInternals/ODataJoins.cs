@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// named field of the same meaning; the scale, precision, source table, navigation property,
 	/// and reflected-value flag have no named field; the value to write is the label and are kept here.
 	/// </summary>
-	internal partial class Vzz {
+	internal partial class ODataColumn {
 		public string A { get { return Name; } set { Name = value; } }
 		public string I { get { return TableName; } set { TableName = value; } }
 		public string f { get { return InternalColumnName; } set { InternalColumnName = value; } }
@@ -31,7 +31,7 @@ namespace ceo190K {
 		public bool S { get { return IsEnumeration; } set { IsEnumeration = value; } }
 		public bool dgk { get { return IsPseudoColumn; } set { IsPseudoColumn = value; } }
 		public IOY<VzN> dgh { get { return EnumValues; } set { EnumValues = value; } }
-		public INq<string, Vzz> T { get { return ChildColumns; } set { ChildColumns = value; } }
+		public INq<string, ODataColumn> T { get { return ChildColumns; } set { ChildColumns = value; } }
 		public INq<string, string> dgm { get { return Properties; } set { Properties = value; } }
 		public string k { get { return Label; } set { Label = value; } }
 		public int t = -1;
@@ -42,7 +42,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The error paths of a response under the names its callers use: r the message paths, g the code paths.</summary>
-	internal partial class gEE {
+	internal partial class ODataErrorPaths {
 		public static string[] r { get { return MessagePaths; } }
 		public static string[] g { get { return CodePaths; } }
 	}
@@ -52,7 +52,7 @@ namespace ceo190K {
 	/// navigation property; dgp (the response is the entity of an id URL) and Y (the response is a
 	/// singleton) read the response as one entity, whatever the settings' parent type.
 	/// </summary>
-	internal partial class gEI {
+	internal partial class ODataResponseReader {
 		public string dgq { get { return CollectionFormat; } set { CollectionFormat = value; } }
 		public string f { get { return NavigationProperty; } set { NavigationProperty = value; Reconfigure(); } }
 		public bool dgp { get { return single; } set { single = value; Reconfigure(); } }

@@ -35,7 +35,7 @@ namespace ceo190K {
 			dcy = context;
 			w = new IrX();
 			AL.OW(context.qa(), w, false);
-			AL.Oh(w, gEE.r, gEE.g);
+			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (Nb)context.nn("connection");
 			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
 			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
@@ -95,7 +95,7 @@ namespace ceo190K {
 		/// The key predicate of an entity: with id URLs the row's id; else href(key) or
 		/// href(name=key,...) of the key columns, their values from the row or the value given.
 		/// </summary>
-		protected internal virtual string l(INq<string, Vzz> columns, TableInfo table, double version, bool ignoreId, IrX row, string value) {
+		protected internal virtual string l(INq<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, IrX row, string value) {
 			ItP builder = new ItP();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
@@ -104,7 +104,7 @@ namespace ceo190K {
 			List<string[]> keys = new List<string[]>();
 			if (columns != null) {
 				foreach (object key in columns.Keys) {
-					Vzz column = columns.E((string)key);
+					ODataColumn column = columns.E((string)key);
 					if (!column.IsKey) continue;
 					string name = AL.tN(column.f, column.A);
 					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
@@ -235,14 +235,14 @@ namespace ceo190K {
 		/// Whether a navigation query lacks the key of its parent (so the parent's set is read with
 		/// $expand): each parent key column goes into keys; without SupportsExpand a missing key is an error.
 		/// </summary>
-		public static bool N(ColumnInfo[] columns, IDataConnection connection, INq<string, Vzz> keys, SqlQueryStatement statement, bool enabled) {
+		public static bool N(ColumnInfo[] columns, IDataConnection connection, INq<string, ODataColumn> keys, SqlQueryStatement statement, bool enabled) {
 			if (!enabled) {
 				return false;
 			}
 			bool supportsExpand = AL.tH(connection.GetConnectionProperty("SupportsExpand"), true);
 			foreach (ColumnInfo column in columns) {
 				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
-				Vzz key = new Vzz(column);
+				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
 				keys.tk(key.Name, key);
 				if (AL.fM(ms.Tv(statement.GetCriteria(), key.Name))) {

@@ -16,7 +16,7 @@ namespace ceo190K {
             internal class ODataService
             {
                 protected internal IKd dfv;
-                protected internal INq<string, Vzz> u = new INq<string, Vzz>();
+                protected internal INq<string, ODataColumn> u = new INq<string, ODataColumn>();
                 protected internal string dfw = "utf-8";
                 protected internal string J = "";
                 protected internal string dfx = "";
@@ -74,7 +74,7 @@ namespace ceo190K {
                         url = ValidateUrl(url);
                     }
 
-                    gEI reader = new gEI(dfv);
+                    ODataResponseReader reader = new ODataResponseReader(dfv);
                     if(AL.fM(J) && !AL.fM(dfv.nU("baseurl"))) {
                         J = dfv.nU("baseurl");
                     }
@@ -286,7 +286,7 @@ namespace ceo190K {
                         }
                     }
 
-                    gEI reader = new gEI(dfv);
+                    ODataResponseReader reader = new ODataResponseReader(dfv);
                     reader.dgp = true;
                     if(!AL.fM(dfv.nU("collectionformat"))) {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
@@ -499,10 +499,10 @@ namespace ceo190K {
                     }
 
                     for(int index = 0; index < contents.u(); index++) {
-                        gEI reader = new gEI(dfv);
+                        ODataResponseReader reader = new ODataResponseReader(dfv);
                         reader.yG(format);
                         string content = (string)contents.m(index);
-                        string error = gL.l(content,format,"","", AL.Qb(gEE.r), AL.Qb(gEE.g), null);
+                        string error = gL.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
 
                         if(!AL.fM(error) && continueOnError) {
                             dfv.Ul("error_message",error);
@@ -524,7 +524,7 @@ namespace ceo190K {
                     Ij request = new Ij(dfv.qa());
 
                     string method = dfv.nU("");
-                    gEI reader = new gEI(dfv);
+                    ODataResponseReader reader = new ODataResponseReader(dfv);
 
                     AddVersionHeaders(request);
 
@@ -869,7 +869,7 @@ namespace ceo190K {
                     int typeCount = dfv.ni("propertytype");
                     if(!(nameCount != valueCount || valueCount != typeCount)) {
                         for(int index = 0; index < nameCount; index++) {
-                            Vzz property = new Vzz();
+                            ODataColumn property = new ODataColumn();
                             string name = dfv.Un("propertyname",index);
                             string type = dfv.Un("propertytype",index);
                             property.k = dfv.Un("propertyvalue",index);
@@ -882,25 +882,25 @@ namespace ceo190K {
                                 string[] typeParts = AL.OE(type,true,'|');
                                 string[] nameParts = AL.OE(name,true,'.');
                                 int depth = typeParts.Length < nameParts.Length ? typeParts.Length : nameParts.Length;
-                                Vzz parent = null;
+                                ODataColumn parent = null;
                                 for(int level = 0; level < depth - 1; level++) {
                                     string part = nameParts [ level ];
                                     if(parent == null && u.ContainsKey(part)) {
                                         parent = u.E(part);
                                     }else if(parent == null) {
-                                        parent = new Vzz();
+                                        parent = new ODataColumn();
                                         parent.f = part;
                                         parent.h = typeParts [ level ];
-                                        parent.T = new INq<string,Vzz>();
+                                        parent.T = new INq<string,ODataColumn>();
                                         u.tk(parent.f,parent);
                                     }else{
                                         if(parent.T.ContainsKey(part)) {
                                             parent = parent.T.E(part);
                                         }else{
-                                            Vzz child = new Vzz();
+                                            ODataColumn child = new ODataColumn();
                                             child.f = part;
                                             child.h = typeParts [ level ];
-                                            child.T = new INq<string,Vzz>();
+                                            child.T = new INq<string,ODataColumn>();
                                             parent.T.tk(child.f,child);
                                             parent = child;
                                         }

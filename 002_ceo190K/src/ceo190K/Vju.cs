@@ -73,7 +73,7 @@ namespace ceo190K {
 							dfo.Y(a);
 							dfo.j("4.0");
 							dfo.N(dfl);
-							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new INq<string, Vzz>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
+							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new INq<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
 								dfo.PY(ItW.V(tableHref, tableHref.LastIndexOf('/') + 1));
 							}

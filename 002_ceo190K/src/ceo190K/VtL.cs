@@ -423,7 +423,7 @@ namespace ceo190K {
         /// it stays false.
         /// </summary>
         private bool ApplyParentFilter(IKd query, IrX parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
-            INq<String, Vzz> filters = new INq<String, Vzz>();
+            INq<String, ODataColumn> filters = new INq<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
             String entitySet = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
             String parentName = null;

@@ -232,7 +232,7 @@ namespace ceo190K {
         }
 
         protected internal virtual void AddTableColumns(Vzq metadata, string table, VzX entity, gEs root, VzH link, string entityType) {
-            INb<Vzz> columns = new INb<Vzz>();
+            INb<ODataColumn> columns = new INb<ODataColumn>();
 
             foreach (gEm property in entity.K) {
                 // Top-level properties start with an empty prefix and a fresh visited map.
@@ -246,7 +246,7 @@ namespace ceo190K {
                 }
             }
 
-            ItE<Vzz> columnEnumerator = columns.C();
+            ItE<ODataColumn> columnEnumerator = columns.C();
             try {
                 while (columnEnumerator.MoveNext()) {
                     WriteColumn(columnEnumerator.Current);
@@ -270,7 +270,7 @@ namespace ceo190K {
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
                         viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.fi(viewName) : viewName);
-                        INb<Vzz> columns = new INb<Vzz>();
+                        INb<ODataColumn> columns = new INb<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
                         VzX target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
@@ -288,7 +288,7 @@ namespace ceo190K {
                             AddParentKeyColumns(metadata, link.K, target, viewName, columns, link.b);
                         }
 
-                        ItE<Vzz> columnEnumerator = columns.C();
+                        ItE<ODataColumn> columnEnumerator = columns.C();
                         try {
                             while (columnEnumerator.MoveNext()) {
                                 WriteColumn(columnEnumerator.Current);
@@ -305,7 +305,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddParentKeyColumns(Vzq metadata, string parentTable, VzX target, string viewName, INb<Vzz> columns, VzX parentEntity) {
+        protected internal void AddParentKeyColumns(Vzq metadata, string parentTable, VzX target, string viewName, INb<ODataColumn> columns, VzX parentEntity) {
             // Parent base types are resolved first, by direct key lookup in each schema, so
             // inherited keys are included.
             if (!AL.fM(parentEntity.k)) {
@@ -320,7 +320,7 @@ namespace ceo190K {
             foreach (gEm property in parentEntity.K) {
                 // Parent keys are added to the view as key columns that reference the parent
                 // table. Non-key parent properties are added only when expand is supported.
-                Vzz column = CreateColumn(metadata, parentTable, target, property, "", "", viewName, target.M);
+                ODataColumn column = CreateColumn(metadata, parentTable, target, property, "", "", viewName, target.M);
                 if (column.i) {
                     column.dgi = true;
                     column.G = parentTable;
@@ -340,7 +340,7 @@ namespace ceo190K {
             }
         }
 
-        private void CopyExtraProperties(Vzz column, INq<string, string> properties) {
+        private void CopyExtraProperties(ODataColumn column, INq<string, string> properties) {
             IOF keys = properties.I();
             while (keys.nM()) {
                 if (column.dgm == null) {
@@ -352,7 +352,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddBaseTypeColumns(INb<Vzz> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+        protected internal void AddBaseTypeColumns(INb<ODataColumn> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
             if (!AL.fM(entity.k)) {
                 foreach (gEs root in metadata.U) {
                     VzX baseEntity = ODataRequestBuilder.Z(root, entity.k);
@@ -369,7 +369,7 @@ namespace ceo190K {
             }
         }
 
-        public void y(INb<Vzz> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+        public void y(INb<ODataColumn> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
             if (property.t != null && !property.P && !(property.t is VzY)) {
                 string complexTypeName = property.t.i + "." + property.t.k;
                 // The visited map stops endless recursion when a complex type contains itself.
@@ -385,7 +385,7 @@ namespace ceo190K {
                     }
                 }
             } else {
-                Vzz column = CreateColumn(metadata, table, entity, property, prefix, typePath, columnTable, entityType);
+                ODataColumn column = CreateColumn(metadata, table, entity, property, prefix, typePath, columnTable, entityType);
                 CopyExtraProperties(column, property.M);
                 this.InsertColumn(column, columns);
             }
@@ -395,7 +395,7 @@ namespace ceo190K {
         /// When the list is not empty, key columns are put at the front. Because each one goes to
         /// index 0, keys end up in reverse order. For keys A then B the list starts B, A.
         /// </summary>
-        private void InsertColumn(Vzz column, INb<Vzz> columns) {
+        private void InsertColumn(ODataColumn column, INb<ODataColumn> columns) {
             if (column.dgi && columns.f() > 0) {
                 columns.A(0, column);
             } else {
@@ -403,8 +403,8 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual Vzz CreateColumn(Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, string columnTable, string entityType) {
-            Vzz column = new Vzz();
+        protected internal virtual ODataColumn CreateColumn(Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, string columnTable, string entityType) {
+            ODataColumn column = new ODataColumn();
             column.f = prefix + property.u;
             // Dots in a complex prefix become underscores. Prefix "Address." plus property "City"
             // gives the column name Address_City, while f keeps Address.City.
@@ -520,8 +520,8 @@ namespace ceo190K {
             return column;
         }
 
-        public void A(INb<Vzz> columns, Vzq metadata, VzO navProperty, string table, VzX entity, VzH link) {
-            Vzz column = new Vzz();
+        public void A(INb<ODataColumn> columns, Vzq metadata, VzO navProperty, string table, VzX entity, VzH link) {
+            ODataColumn column = new ODataColumn();
             column.f = navProperty.P;
             column.I = this.ResolveTableName(ODataRequestBuilder.bL(table));
             column.A = this.UniqueColumnName(ODataRequestBuilder.bL(linkedColumnPrefix + navProperty.P));
@@ -649,7 +649,7 @@ namespace ceo190K {
         }
 
         private void AddIdPseudoColumn(string entityType, string table, string schemaNamespace) {
-            Vzz column = new Vzz();
+            ODataColumn column = new ODataColumn();
             column.f = "EvdeFen.Id";
             column.W = false;
             column.A = "Id";
@@ -668,7 +668,7 @@ namespace ceo190K {
         }
 
         private void AddEtagPseudoColumn(string entityType, string table, string schemaNamespace) {
-            Vzz column = new Vzz();
+            ODataColumn column = new ODataColumn();
             column.f = "EvdeFen.Etag";
             column.A = "Etag";
             column.dgd = 16;
@@ -709,7 +709,7 @@ namespace ceo190K {
                 // setting contains "*". Each is skipped if a real column already uses that name.
                 if (pseudoColumns.Contains("*")) {
                     if (!usedColumnNames.Contains("filter")) {
-                        Vzz column = CreatePseudoColumn("Filter", entityType, schemaNamespace);
+                        ODataColumn column = CreatePseudoColumn("Filter", entityType, schemaNamespace);
                         column.dge = Describe("An optional custom filter that can be used instead of the one generated from the Query. Only used when selecting data.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
@@ -718,7 +718,7 @@ namespace ceo190K {
                     }
 
                     if (!usedColumnNames.Contains("directurl")) {
-                        Vzz column = CreatePseudoColumn("DirectURL", entityType, schemaNamespace);
+                        ODataColumn column = CreatePseudoColumn("DirectURL", entityType, schemaNamespace);
                         column.dge = Describe("A direct URL to get data from. Overrides all other inputs and gets data from this URL during a SELECT.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
@@ -727,7 +727,7 @@ namespace ceo190K {
                     }
 
                     if (!usedColumnNames.Contains("httpmethod")) {
-                        Vzz column = CreatePseudoColumn("HTTPMethod", entityType, schemaNamespace);
+                        ODataColumn column = CreatePseudoColumn("HTTPMethod", entityType, schemaNamespace);
                         column.dge = Describe("The http method to use when executing this request. It is an override for unique circumstances and should not normally need to be set.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
@@ -736,7 +736,7 @@ namespace ceo190K {
                     }
 
                     if (!usedColumnNames.Contains("urltype")) {
-                        Vzz column = CreatePseudoColumn("URLType", entityType, schemaNamespace);
+                        ODataColumn column = CreatePseudoColumn("URLType", entityType, schemaNamespace);
                         column.dge = Describe("The type of url being submitted when specifying the directurl. In general this should never be specified.");
                         column.dgk = true;
                         column.I = this.ResolveTableName(column.q = table);
@@ -768,8 +768,8 @@ namespace ceo190K {
             return name;
         }
 
-        private Vzz CreatePseudoColumn(string name, string entityType, string schemaNamespace) {
-            Vzz column = new Vzz();
+        private ODataColumn CreatePseudoColumn(string name, string entityType, string schemaNamespace) {
+            ODataColumn column = new ODataColumn();
             column.f = "EvdeFen." + name;
             column.A = name;
             column.h = "String";
@@ -789,7 +789,7 @@ namespace ceo190K {
             return result;
         }
 
-        protected internal virtual void WriteColumn(Vzz column) {
+        protected internal virtual void WriteColumn(ODataColumn column) {
             if (realTableNames.ContainsKey(column.I)) {
                 column.I = realTableNames.E(column.I);
             }

@@ -36,7 +36,7 @@ internal class gIY:ODataRequestBuilder,IW{
   
   public virtual void E(){
     IrX input=w;
-  	AL.Oh(input, gEE.r, gEE.g);
+  	AL.Oh(input, ODataErrorPaths.r, ODataErrorPaths.g);
 
     Ij request = new Ij(input);
 

@@ -6,7 +6,7 @@ namespace ceo190K {
     /// <summary>
     /// Describes one column of an OData table, built from a ColumnInfo or filled in field by field.
     /// </summary>
-    internal partial class Vzz {
+    internal partial class ODataColumn {
         public string Name = "";
         public string Size = "";
         /// <summary>
@@ -51,15 +51,15 @@ namespace ceo190K {
         public bool IsPseudoColumn = false;
         public bool IsComplex = false;
         public INq<string, string> Properties = null;
-        public INq<string, Vzz> ChildColumns = null;
-        public Vzz() {
+        public INq<string, ODataColumn> ChildColumns = null;
+        public ODataColumn() {
         }
         /// <summary>
         /// The string extra-info keys must match the keys the column was stored under exactly,
         /// including "other:navgationreftable" as spelled. A different spelling would read a
         /// different entry.
         /// </summary>
-        public Vzz(ColumnInfo column) {
+        public ODataColumn(ColumnInfo column) {
             this.Name = column.GetColumnName();
             this.Size = "" + column.GetColumnSize();
             this.EntityName = column.GetExtraInfo("other:entityname");
@@ -92,7 +92,7 @@ namespace ceo190K {
         /// Copies every field except Properties and ChildColumns. EnumValues is assigned by
         /// reference, so source and target share the same enum list afterwards.
         /// </summary>
-        public void CopyTo(Vzz target) {
+        public void CopyTo(ODataColumn target) {
             target.Name = this.Name;
             target.Size = this.Size;
             target.KeyOrdinal = this.KeyOrdinal;
@@ -129,14 +129,14 @@ namespace ceo190K {
     /// Candidate locations of an error message and an error code, covering JSON bodies under
     /// "odata.error" or "error" and XML bodies under error, entry and feed elements.
     /// </summary>
-    internal partial class gEE {
+    internal partial class ODataErrorPaths {
         /// <summary>
         /// Paths are listed most specific first, so a reader that takes the first match prefers the
         /// OData JSON message value over inner or fallback messages.
         /// </summary>
         public static string[] MessagePaths = new string[] { "/json/odata.error/message/value", "/json/odata.error/innererror/value", "/json/odata.error/innererror/message", "/json/error/message", "/json/error/innererror/value", "/json/error/innererror/message", "/json/error/message/value", "/error/message", "/error/innererror/message", "/entry/content/properties/error/message", "/entry/content/properties/error/innererror/message", "/feed/error/message", "/feed/error/innererror/message" };
         public static string[] CodePaths = new string[] { "/json/odata.error/code", "/json/error/code", "/json/error/error_code", "/error/code", "/error/innererror/code", "/error/error_code" };
-        public gEE() {
+        public ODataErrorPaths() {
         }
     }
     /// <summary>
@@ -144,7 +144,7 @@ namespace ceo190K {
     /// chosen from the content type. The readers are set up so that entries, navigation
     /// collections, etags, ids, counts and next-page links become result rows.
     /// </summary>
-    internal partial class gEI : ODataService, Vzr, Vs, VA, Vu {
+    internal partial class ODataResponseReader : ODataService, Vzr, Vs, VA, Vu {
         private string fullUrl;
         /// <summary>
         /// After the first failure this field is set and every later chunk is ignored. The failure
@@ -173,7 +173,7 @@ namespace ceo190K {
         /// collectionformat, pushOnNavigation, parentType and navigationType. Both must run after
         /// those fields are assigned.
         /// </summary>
-        public gEI(IKd settings) {
+        public ODataResponseReader(IKd settings) {
             dfv = settings;
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
