@@ -150,7 +150,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
-	internal class gVu : Vtz, IW {
+	internal class gVu : ODataMetadataBuilder, IW {
 		public new void R(IKd context) {
 			L(context);
 			string table = context.nU("tablename");

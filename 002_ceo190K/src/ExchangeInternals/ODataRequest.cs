@@ -71,7 +71,7 @@ namespace ceo190K {
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");
 			if (!AL.fM(version)) return version;
 			string source = AL.tN(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
-			version = gEb.r(source);
+			version = ODataMetadataParser.r(source);
 			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
 		}
 

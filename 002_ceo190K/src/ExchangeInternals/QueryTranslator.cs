@@ -107,15 +107,15 @@ namespace ceo190K {
 		/// </summary>
 		public static bool Y(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.S(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
 		}
 		public static bool K(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.T(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
 		}
 		public static bool G(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.m(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
 		}
 
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>

@@ -143,7 +143,7 @@ namespace ceo190K {
                     dfx = "XML";
                     SetCharset(dfv.nU("charset"));
 
-                    gEb parser = new gEb(dfv);
+                    ODataMetadataParser parser = new ODataMetadataParser(dfv);
                     parser.yf(dga.ToString());
                     parser.yG(dfx);
                     parser.Y(option);

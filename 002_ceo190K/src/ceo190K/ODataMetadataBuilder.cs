@@ -2,7 +2,7 @@ namespace ceo190K {
     using EvdeFen.Sql;
     using System;
 
-    internal class Vtz : ODataRequestBuilder, IW {
+    internal class ODataMetadataBuilder : ODataRequestBuilder, IW {
         public void R(IKd connection) {
             this.L(connection);
             p(connection);
@@ -929,7 +929,7 @@ namespace ceo190K {
         private string lastEntityName = "";
         protected internal INq<string, string> realTableNames = new INq<string, string>();
 
-        public Vtz() {
+        public ODataMetadataBuilder() {
         }
     }
 }

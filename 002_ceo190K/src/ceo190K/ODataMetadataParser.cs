@@ -3,7 +3,7 @@ using System.Xml.XPath;
 using System;
 using ceo190K;
 namespace ceo190K {
-    internal class gEb : ODataService, Vzr, gV {
+    internal class ODataMetadataParser : ODataService, Vzr, gV {
         private bool includeEntityTypes;
         internal bEb B = null;
         private string currentPath = "";
@@ -22,7 +22,7 @@ namespace ceo190K {
         private bool getAnnotations = false;
         private bool getFunctions = false;
 
-        public gEb(IKd settings) {
+        public ODataMetadataParser(IKd settings) {
             dfv = settings;
             string url = settings.nU("url");
             if (!AL.fM(settings.nU(""))) {
