@@ -22,7 +22,7 @@ namespace ceo190K {
 	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
 	/// JSON rows.
 	/// </summary>
-	internal class gIj : VtL, IW {
+	internal class gIj : ODataQueryHandler, IW {
 		public new void R(IKd h) {
 			L(h);
 			gVm translator = new gVm();

@@ -21,7 +21,7 @@ namespace ceo190K {
 		protected internal bool q = true;
 		protected internal bool ddl = false;
 		protected internal string ddg = null;
-		/// <summary>Whether the query translator sends the whole criteria of a navigation (Vjs.Pm).</summary>
+		/// <summary>Whether the query translator sends the whole criteria of a navigation (ODataQueryTranslator.Pm).</summary>
 		protected internal bool ddj = false;
 		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
 		protected internal bool dcz = false;

@@ -4,8 +4,8 @@ using System.Collections.Generic;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-	/// <summary>The states of the query translator (Vjs) that its file uses without declaring.</summary>
-	internal partial class Vjs {
+	/// <summary>The states of the query translator (ODataQueryTranslator) that its file uses without declaring.</summary>
+	internal partial class ODataQueryTranslator {
 		/// <summary>What a COUNT in the select list asks for: nothing, the count alone, or the count beside the rows.</summary>
 		internal enum eK { calcNone, calcRows, calcSelevAndRows }
 

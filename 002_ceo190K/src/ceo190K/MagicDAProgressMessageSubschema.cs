@@ -88,7 +88,7 @@ namespace ceo190K {
       writer.D(Q, resultPath);
     }
   }
-  internal class gVm : Vjs {
+  internal class gVm : ODataQueryTranslator {
     protected internal EvdeFen.Sql.TableInfo i;
     protected internal string dju;
     private string userId;

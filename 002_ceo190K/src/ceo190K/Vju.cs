@@ -103,11 +103,11 @@ namespace ceo190K {
 				supported = bby;
 				check = !this.u || columnAliases != null;
 				if (!check) {
-					columnAliases = Vjs.S(this.statement.GetColumns(), functionNames);
+					columnAliases = ODataQueryTranslator.S(this.statement.GetColumns(), functionNames);
 				}
 
 				try {
-					orderBy = Vjs.U(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
+					orderBy = ODataQueryTranslator.U(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
 					check = !AL.fM(orderBy);
 					if (!check) {
 						supported = false;
@@ -137,13 +137,13 @@ namespace ceo190K {
 					formula = (SqlFormulaColumn)column;
 					check = !this.u;
 					if (!check) {
-						supported = Vjs.m(formula, functionNames);
+						supported = ODataQueryTranslator.m(formula, functionNames);
 						m = false;
 					}
 
 					check = supported || !this.q;
 					if (!check) {
-						supported = Vjs.Y(formula, functionNames);
+						supported = ODataQueryTranslator.Y(formula, functionNames);
 						m = false;
 					}
 
@@ -175,7 +175,7 @@ namespace ceo190K {
 			try {
 				bool check = !supported;
 				if (!check) {
-					supported = !(Vjs.V(expression, a, true, "") == null);
+					supported = !(ODataQueryTranslator.V(expression, a, true, "") == null);
 					m = false;
 				}
 			}
@@ -256,6 +256,6 @@ namespace ceo190K {
 		private string tableHref = null;
 		private string[] functionNames = null;
 		private INq<string, string> columnAliases = null;
-		protected internal Vjs dfo = new Vjs();
+		protected internal ODataQueryTranslator dfo = new ODataQueryTranslator();
 	}
 }

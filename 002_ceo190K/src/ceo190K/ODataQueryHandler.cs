@@ -2,14 +2,14 @@ using System;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-    internal class VtL : ODataRequestBuilder, IW, HV {
+    internal class ODataQueryHandler : ODataRequestBuilder, IW, HV {
         public void R(IKd h) {
             L(h);
             T(h);
         }
         public void T(IKd h) {
             if (ddq == null)
-                ddq = new Vjs();
+                ddq = new ODataQueryTranslator();
             if (AL.fM(X))
                 X = w.nX("url");
             dea = ddd.eP("SupportsFormulas", dea);
@@ -596,7 +596,7 @@ namespace ceo190K {
                 return link;
             }
         }
-        protected internal Vjs ddq = null;
+        protected internal ODataQueryTranslator ddq = null;
         protected internal String ddr = "";
         protected internal String dds = "";
         protected internal String v = "";

@@ -3,7 +3,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K
 {
-    internal partial class Vjs
+    internal partial class ODataQueryTranslator
     {
         /// <summary>
         /// Fills every clause from one parsed statement. When dfb is set and aggregates are
@@ -78,11 +78,11 @@ namespace ceo190K
         public virtual string V()
         {
             string countOption = null;
-            if (this.countMode == Vjs.eK.calcSelevAndRows)
+            if (this.countMode == ODataQueryTranslator.eK.calcSelevAndRows)
             {
                 countOption = "InlineCount";
             }
-            else if (this.countMode == Vjs.eK.calcRows)
+            else if (this.countMode == ODataQueryTranslator.eK.calcRows)
             {
                 countOption = "CountOnly";
             }
@@ -283,7 +283,7 @@ namespace ceo190K
             }
             else if (hasCount)
             {
-                this.countMode = Vjs.eK.calcRows;
+                this.countMode = ODataQueryTranslator.eK.calcRows;
             }
         }
 
@@ -800,7 +800,7 @@ namespace ceo190K
                 this.keyLookup.CountKeyColumns(this.C.A());
             }
 
-            Vjs.ex outcome = Vjs.ex.eval;
+            ODataQueryTranslator.ex outcome = ODataQueryTranslator.ex.eval;
             if (statement.GetCriteria() != null)
             {
                 if (this.odataVersion >= 4 && !AL.fM(this.i))
@@ -830,14 +830,14 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual Vjs.ex V(ItP filter, ItP rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.ex V(ItP filter, ItP rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
         {
-            Vjs.ex result = ex.eval;
+            ODataQueryTranslator.ex result = ex.eval;
             if (expression is SqlCondition)
             {
                 SqlCondition condition = (SqlCondition)expression;
                 ItP left = new ItP();
-                Vjs.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
+                ODataQueryTranslator.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
                 SqlLogicalOperator logicOp = condition.GetLogicOp();
                 string separator = "";
                 // The separator is only needed once the left side produced text. When the left
@@ -855,7 +855,7 @@ namespace ceo190K
                 }
 
                 ItP right = new ItP();
-                Vjs.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
+                ODataQueryTranslator.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
                 ItP combined = new ItP();
                 if (leftResult != ex.skipsql && left.T() > 0)
                 {
@@ -1142,7 +1142,7 @@ namespace ceo190K
                         }
                         else if (isBaseColumn && !hasNavigation)
                         {
-                            result = Vjs.ex.handled;
+                            result = ODataQueryTranslator.ex.handled;
                         }
                     }
 
@@ -2298,8 +2298,8 @@ namespace ceo190K
         private void AppendArithmetic(ItP builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
         {
             string op = this.GetArithmeticOperator(operatorExpression);
-            Vjs.eJ left = this.DescribeOperand(leftOperand, "edm.double");
-            Vjs.eJ right = this.DescribeOperand(rightOperand, "edm.double");
+            ODataQueryTranslator.eJ left = this.DescribeOperand(leftOperand, "edm.double");
+            ODataQueryTranslator.eJ right = this.DescribeOperand(rightOperand, "edm.double");
             this.AlignTypes(left, right);
             this.AppendFunctionArgument(leftOperand, left.DataType, builder);
             builder.lq(" ").lq(op).lq(" ");
@@ -2310,7 +2310,7 @@ namespace ceo190K
         /// A literal (not fixed) adopts a type combined with the fixed side, so that for example 2
         /// * Price is formatted to match Price's type.
         /// </summary>
-        private void AlignTypes(Vjs.eJ left, Vjs.eJ right)
+        private void AlignTypes(ODataQueryTranslator.eJ left, ODataQueryTranslator.eJ right)
         {
             if (!left.IsFixed && right.IsFixed)
             {
@@ -2339,9 +2339,9 @@ namespace ceo190K
 
         private string GetExpressionType(SqlFormulaColumn formula)
         {
-            Vjs.eJ left = null;
+            ODataQueryTranslator.eJ left = null;
             string op = null;
-            Vjs.eJ right = null;
+            ODataQueryTranslator.eJ right = null;
             if (formula.GetParameters().Size() >= 1)
             {
                 op = this.GetArithmeticOperator(formula.GetParameters().Get(0));
@@ -2366,7 +2366,7 @@ namespace ceo190K
         /// type. mul and div prefer a floating type, with div falling back to Edm.Double. mod gives
         /// Edm.Int32 for a floating left side and otherwise keeps the left type.
         /// </summary>
-        private string GetArithmeticType(Vjs.eJ left, string op, Vjs.eJ right)
+        private string GetArithmeticType(ODataQueryTranslator.eJ left, string op, ODataQueryTranslator.eJ right)
         {
             string type = "Edm.Double";
             if (left != null && right != null && op != null)
@@ -2506,24 +2506,24 @@ namespace ceo190K
             return op;
         }
 
-        private Vjs.eJ DescribeOperand(SqlExpression expression, string defaultType)
+        private ODataQueryTranslator.eJ DescribeOperand(SqlExpression expression, string defaultType)
         {
-            Vjs.eJ operand = null;
+            ODataQueryTranslator.eJ operand = null;
             if (expression is SqlFormulaColumn)
             {
-                operand = new Vjs.eJ();
+                operand = new ODataQueryTranslator.eJ();
                 operand.DataType = this.GetFunctionReturnType((SqlFormulaColumn)expression);
                 operand.IsFixed = HasFixedType((SqlFormulaColumn)expression);
             }
             else if ((expression is SqlGeneralColumn) && !(expression is SqlWildcardColumn))
             {
-                operand = new Vjs.eJ();
+                operand = new ODataQueryTranslator.eJ();
                 operand.DataType = this.GetColumnDataType(((SqlGeneralColumn)expression).GetColumnName());
                 operand.IsFixed = true;
             }
             else if (expression is SqlValueExpression)
             {
-                operand = new Vjs.eJ();
+                operand = new ODataQueryTranslator.eJ();
                 operand.DataType = VjA.S(((SqlValueExpression)expression)
                     .GetParameterDataType());
                 operand.IsFixed = false;
@@ -2543,13 +2543,13 @@ namespace ceo190K
         private string filterClause = "";
         private string orderByClause = "";
         private string expandClause = "";
-        protected internal Vjs.eD dev = new Vjs.eD();
+        protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
         private string[] aggregateFunctions = Vtd.dcu;
-        private Vjs.eK countMode = Vjs.eK.calcNone;
+        private ODataQueryTranslator.eK countMode = ODataQueryTranslator.eK.calcNone;
         protected internal CP C = null;
         private INb<string> customFilterColumns = null;
-        private Vjs.ei applyParts = new Vjs.ei();
-        private Vjs.eC keyLookup = new Vjs.eC();
+        private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
+        private ODataQueryTranslator.eC keyLookup = new ODataQueryTranslator.eC();
         private bool filterPushedDown = true;
         protected internal string i = "";
         protected internal string a = "";
@@ -2608,7 +2608,7 @@ namespace ceo190K
             "UPPER",
             "YEAR"
         };
-        public Vjs()
+        public ODataQueryTranslator()
         {
         }
 
