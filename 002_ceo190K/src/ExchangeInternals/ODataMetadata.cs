@@ -122,7 +122,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
-	internal class Vjz : VjX, IW {
+	internal class ODataGetOperation : ODataOperationBase, IW {
 		public void R(IKd context) {
 			this.C = new ODataService(context);
 			this.H(context);

@@ -312,7 +312,7 @@ namespace ceo190K {
             columnMap = o(columns, isNavigation);
             w.yh("useidurl", "" + dda);
             m();
-            h.ci(new Vjz(), w, this);
+            h.ci(new ODataGetOperation(), w, this);
             ProcessResult(lastResult, true);
             // A meta:keeppaging value on the first result makes the provider receive the resolved
             // next link. Relative links are resolved against X, and "cdataoffset" becomes
@@ -357,7 +357,7 @@ namespace ceo190K {
                 String url = SetDirectUrl(nextPage);
                 nextPage = "";
                 if (!AL.fM(rabbitHole) && !url.Contains("$expand")) {
-                    dcy.ci(new Vjz(), w, this);
+                    dcy.ci(new ODataGetOperation(), w, this);
                     if (AL.fM(nextPage))
                         nextPage = rabbitHole;
                 }

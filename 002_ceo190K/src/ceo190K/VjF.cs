@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjF : VjX, IW {
+	internal class VjF : ODataOperationBase, IW {
 		public void R(IKd context) {
 			this.C = new ODataService(context);
 			this.H(context);

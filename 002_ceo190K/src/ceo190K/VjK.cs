@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjK : VjX, IW {
+	internal class VjK : ODataOperationBase, IW {
 		public void R(IKd context) {
 			this.C = new ODataService(context);
 			this.H(context);

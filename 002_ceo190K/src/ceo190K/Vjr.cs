@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjr : VjX, IW {
+	internal class Vjr : ODataOperationBase, IW {
 		public void R(IKd context) {
 			this.C = new ODataService(context);
 			this.H(context);

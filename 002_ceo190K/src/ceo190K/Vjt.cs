@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjt : VjX, IW {
+	internal class Vjt : ODataOperationBase, IW {
 		public void R(IKd context) {
 			this.C = new ODataService(context);
 			this.H(context);

@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjX {
+	internal class ODataOperationBase {
 		protected internal ODataService C;
 		protected internal void H(IKd context) {
 			bool check = AL.fM(context.nU("odataversion"));
