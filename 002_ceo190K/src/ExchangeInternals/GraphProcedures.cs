@@ -17,15 +17,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// EXECUTESEARCH: a SELECT on a Graph table: the Graph query translator (gVm) gives the URL of
+	/// EXECUTESEARCH: a SELECT on a Graph table: the Graph query translator (GraphQueryTranslator) gives the URL of
 	/// the table for the signed-in user, a user or a group (or of one entity, an expansion such as an
 	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
 	/// JSON rows.
 	/// </summary>
-	internal class gIj : ODataQueryHandler, IW {
+	internal class GraphSearchOperation : ODataQueryHandler, IW {
 		public new void R(IKd h) {
 			L(h);
-			gVm translator = new gVm();
+			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
 			SqlParser query = (SqlParser)h.nn("query");
 			translator.p(query.GetSelect().GetCriteria());
@@ -43,13 +43,13 @@ namespace ceo190K {
 	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
 	/// URL the Graph query translator gives; each entity the service returns is published.
 	/// </summary>
-	internal abstract class gIw : ODataRequestBuilder, IW, HV {
-		protected internal gVm t;
+	internal abstract class GraphWriteOperation : ODataRequestBuilder, IW, HV {
+		protected internal GraphQueryTranslator t;
 		protected internal string table;
 
 		public void R(IKd h) {
 			L(h);
-			t = new gVm();
+			t = new GraphQueryTranslator();
 			t.u(h);
 			SqlParser query = (SqlParser)h.nn("query");
 			table = query.GetStatement().GetTableName();
@@ -101,7 +101,7 @@ namespace ceo190K {
 		}
 	}
 
-	internal class gIt : gIw {
+	internal class GraphInsertOperation : GraphWriteOperation {
 		protected override void Send(ODataService service) {
 			string url = t.B();
 			string entitySet = table.ToLower();
@@ -115,14 +115,14 @@ namespace ceo190K {
 		}
 	}
 
-	internal class gIz : gIw {
+	internal class GraphUpdateOperation : GraphWriteOperation {
 		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
-	internal class gIO : gIw {
+	internal class GraphDeleteOperation : GraphWriteOperation {
 		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.W("DELETE");

@@ -88,7 +88,7 @@ namespace ceo190K {
       writer.D(Q, resultPath);
     }
   }
-  internal class gVm : ODataQueryTranslator {
+  internal class GraphQueryTranslator : ODataQueryTranslator {
     protected internal EvdeFen.Sql.TableInfo i;
     protected internal string dju;
     private string userId;
@@ -97,11 +97,11 @@ namespace ceo190K {
     public INq<string, string> s = new INq<string, string>();
     protected internal EvdeFen.Sql.SqlParser djv = null;
 
-    public gVm() {
+    public GraphQueryTranslator() {
       PQ(true);
       G("");
     }
-    public gVm(EvdeFen.Sql.SqlExpression criteria) {
+    public GraphQueryTranslator(EvdeFen.Sql.SqlExpression criteria) {
       PQ(true);
       G("");
       p(criteria);

@@ -58,10 +58,10 @@ namespace ceo190K
             I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(gIN));
             I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(gIX));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(gIj));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(gIt));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(gIz));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(gIO));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteOperation));
 
             I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(gVW));
             I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(gVu));
