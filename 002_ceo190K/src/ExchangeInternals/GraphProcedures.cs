@@ -132,7 +132,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTTABLES: the Graph tables of the provider (those its procedures and slicers name), each with its href and entity type.</summary>
-	internal class gVW : IW {
+	internal class GraphListTablesOperation : IW {
 		private static readonly string[][] tables = {
 			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
@@ -140,7 +140,7 @@ namespace ceo190K {
 		public void R(IKd output) {
 			string root = gIF.V((Nb)output.nn("connection"));
 			foreach (string[] table in tables) {
-				gVd.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
+				GraphListViewsOperation.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}
 		}
 
@@ -150,7 +150,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
-	internal class gVu : ODataMetadataBuilder, IW {
+	internal class GraphListColumnsOperation : ODataMetadataBuilder, IW {
 		public new void R(IKd context) {
 			L(context);
 			string table = context.nU("tablename");

@@ -4,7 +4,7 @@ using System.ComponentModel;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-  internal class gVd : Vjb, IW {
+  internal class GraphListViewsOperation : Vjb, IW {
     public void R(IKd output) {
       dda = false;
 

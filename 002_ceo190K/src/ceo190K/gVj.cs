@@ -63,9 +63,9 @@ namespace ceo190K
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateOperation));
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteOperation));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(gVW));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(gVu));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(gVd));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(GraphListTablesOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsOperation));
 
             I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(gVb));
             I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(gVs));
