@@ -6,7 +6,7 @@ using Xunit;
 
 namespace Exchange.Tests {
 	/// <summary>
-	/// The metadata tables (sys_...) that the chain hands to the metadata access (KN), run behind the
+	/// The metadata tables (sys_...) that the chain hands to the metadata access (MetadataDataAccess), run behind the
 	/// licence check on the data connection as PublicClassTests does: the tables the part ships and
 	/// their columns, read without a request to the server.
 	/// </summary>

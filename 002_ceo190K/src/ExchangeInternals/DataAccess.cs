@@ -72,7 +72,7 @@ namespace ceo190K {
 			// The metadata tables (sys_...) are answered by the metadata access.
 			string target = parser.GetStatement() == null ? null : parser.GetStatement().GetTableName();
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
-				return new KN(connection).ExecuteQuery(query, parameters, behavior);
+				return new MetadataDataAccess(connection).ExecuteQuery(query, parameters, behavior);
 			}
 			IrX values = GraphInput();
 			if (parser.IsStoredProcedure()) {
@@ -320,7 +320,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The outermost layer (gVj.m): each parameter of the statement takes the value of the command's
 	/// parameter of its name before a layer below reads the statement or sends a request; the
-	/// metadata tables (sys_...) read the parameters themselves (KN).
+	/// metadata tables (sys_...) read the parameters themselves (MetadataDataAccess).
 	/// </summary>
 	internal class YV : ProxyIDataAccess {
 		public YV(IDataConnection connection, IDataAccess next) : base(connection, next) { }

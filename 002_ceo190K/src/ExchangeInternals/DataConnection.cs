@@ -383,7 +383,7 @@ namespace ceo190K {
 		public ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			// The metadata tables (sys_...) are the metadata access's.
 			if (table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
-				return new KN(this).GetColumns(catalog, schema, table);
+				return new MetadataDataAccess(this).GetColumns(catalog, schema, table);
 			}
 			if (Graph) {
 				if (GetTables(catalog, schema, table).Length == 0 && GetViews(catalog, schema, table).Length == 0) {

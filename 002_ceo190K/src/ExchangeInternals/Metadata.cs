@@ -7,7 +7,7 @@ using EvdeFen.Sql;
 using SharePointProvider;
 
 namespace ceo190K {
-	// What the metadata tables (KN: sys_tables, sys_tablecolumns, sys_procedures, sys_connection_props,
+	// What the metadata tables (MetadataDataAccess: sys_tables, sys_tablecolumns, sys_procedures, sys_connection_props,
 	// sys_sqlinfo, sys_identity ...) run on, written from their calls: the column factory, the rows,
 	// the listings of the data connection that LIKE patterns narrow, the criteria helpers and the
 	// result set the query gets.

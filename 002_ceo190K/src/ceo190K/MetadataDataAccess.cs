@@ -5,7 +5,7 @@ namespace ceo190K {
 	using System.Linq;
 	using EvdeFen.Sql;
 
-	internal class KN : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation
+	internal class MetadataDataAccess : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation
 	{
 		private static INb<EvdeFen.Sql.ColumnInfo> catalogsColumns;
 
@@ -102,7 +102,7 @@ namespace ceo190K {
 		/// Only an Nb connection is kept. Most members below use it without a null check, so any
 		/// other connection type leaves them unusable.
 		/// </summary>
-		public KN(EvdeFen.Sql.IDataConnection connection) : base(connection, null)
+		public MetadataDataAccess(EvdeFen.Sql.IDataConnection connection) : base(connection, null)
 		{
 			bool isNb = connection is Nb;
 			if (isNb)
