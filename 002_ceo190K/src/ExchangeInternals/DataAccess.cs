@@ -14,11 +14,11 @@ namespace ceo190K {
 	/// A SELECT's rows come back with the table's columns (those the statement names), other
 	/// statements with the rows they affected.
 	/// </summary>
-	internal class OH : ProxyIDataAccess {
+	internal class ProcedureDataAccess : ProxyIDataAccess {
 		private const string Operations = "MELMETRO.EXCHANGEADOOPS.";
 		private const string GraphOperations = "MELMETRO.OUTLOOKADOOPS.";
 
-		public OH(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+		public ProcedureDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		private Nb Data {
 			get { return (Nb)connection; }
@@ -42,7 +42,7 @@ namespace ceo190K {
 			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
 		}
 
-		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (IPE) applies what the request leaves out.</summary>
+		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (EnhancedDataAccess) applies what the request leaves out.</summary>
 		private bool Enhanced {
 			get { return AL.tH(connection.GetConnectionProperty("supportenhancedsql"), true); }
 		}
@@ -274,8 +274,8 @@ namespace ceo190K {
 	/// Other statements go on as they are (the schema's query evaluation answers Partial also for
 	/// statements the service runs whole, e.g. Graph's flattened columns, so it is not asked).
 	/// </summary>
-	internal class IPE : ProxyIDataAccess {
-		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	internal class EnhancedDataAccess : ProxyIDataAccess {
+		public EnhancedDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
@@ -322,8 +322,8 @@ namespace ceo190K {
 	/// parameter of its name before a layer below reads the statement or sends a request; the
 	/// metadata tables (sys_...) read the parameters themselves (MetadataDataAccess).
 	/// </summary>
-	internal class YV : ProxyIDataAccess {
-		public YV(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	internal class ParameterBindingDataAccess : ProxyIDataAccess {
+		public ParameterBindingDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();

@@ -328,7 +328,7 @@ namespace ceo190K {
 			if (table != null) {
 				values.yc("tablename", table);
 			}
-			return RunProcedure(OH.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
+			return RunProcedure(ProcedureDataAccess.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
 		}
 
 		private static TableInfo[] Named(TableInfo[] tables, string name) {

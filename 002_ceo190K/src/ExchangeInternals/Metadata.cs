@@ -437,7 +437,7 @@ namespace ceo190K {
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {
 				limit = AL.tm(statement.GetLimitExpr().Evaluate().GetValueAsString(null), -1);
 			}
-			this.rows = new ItemResultSet(OH.Selected(statement, all), rows.ToArray(), -1, limit);
+			this.rows = new ItemResultSet(ProcedureDataAccess.Selected(statement, all), rows.ToArray(), -1, limit);
 		}
 
 		public bool Previous() { return rows.Previous(); }

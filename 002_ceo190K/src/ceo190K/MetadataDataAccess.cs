@@ -2396,7 +2396,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>
-		/// Walks the whole access chain and is true if any link is IPE.
+		/// Walks the whole access chain and is true if any link is EnhancedDataAccess.
 		/// </summary>
 		private static bool SupportsEnhancedSql(Nb connection)
 		{
@@ -2404,7 +2404,7 @@ namespace ceo190K {
 			EvdeFen.Sql.IDataAccess access = connection.iO();
 			while (access != null)
 			{
-				bool condition = access is IPE;
+				bool condition = access is EnhancedDataAccess;
 				if (condition)
 				{
 					supported = true;

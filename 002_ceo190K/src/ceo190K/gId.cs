@@ -17,7 +17,7 @@ namespace ceo190K
 
 		private bool hasImpersonationUser;
 
-		/// <summary>SupportEnhancedSQL: the in-memory rest of the query (IPE) applies what the restriction leaves out.</summary>
+		/// <summary>SupportEnhancedSQL: the in-memory rest of the query (EnhancedDataAccess) applies what the restriction leaves out.</summary>
 		internal bool enhancedSql;
 
 		private EvdeFen.Sql.SqlStatement statement = null;

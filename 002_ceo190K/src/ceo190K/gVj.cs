@@ -15,19 +15,19 @@ namespace ceo190K
         {
             if (opts.Equals(Sql.DataAccessOptions.EnhancedQuery))
             {
-                Sql.IDataAccess qp = new OH(connection, null);
+                Sql.IDataAccess qp = new ProcedureDataAccess(connection, null);
                 Sql.IDataAccess sq = new OP(connection, qp);
                 Sql.IDataAccess dt = new HA(connection, sq);
-                Sql.IDataAccess ignsa = new IPE(connection, dt);
+                Sql.IDataAccess ignsa = new EnhancedDataAccess(connection, dt);
                 Sql.IDataAccess svc = ignsa;
                 if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
                 {
                     svc = new gVC(connection, ignsa);
                 }
-                return new YV(connection, svc);
+                return new ParameterBindingDataAccess(connection, svc);
             }
 
-            Sql.IDataAccess qpE = new OH(connection, null);
+            Sql.IDataAccess qpE = new ProcedureDataAccess(connection, null);
             Sql.IDataAccess sqE = new OP(connection, qpE);
             Sql.IDataAccess faE = sqE;
             if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
@@ -35,7 +35,7 @@ namespace ceo190K
                 Sql.IDataAccess dt = new HA(connection, sqE);
                 faE = dt;
             }
-            Sql.IDataAccess scsaE = new YV(connection, faE);
+            Sql.IDataAccess scsaE = new ParameterBindingDataAccess(connection, faE);
 
             return scsaE;
         }
