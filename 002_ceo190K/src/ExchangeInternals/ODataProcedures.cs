@@ -77,12 +77,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>Splits a query into one query per value of a column (the QuerySlicer of a schema).</summary>
-	internal interface Ls {
+	internal interface IQuerySlicer {
 		SQLQuery[] cd(Nb connection, SQLQuery query);
 	}
 
 	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>
-	internal class gIP : gVY {
+	internal class EwsQuerySlicer : QuerySlicerBase {
 		public override void gk() {
 			m.tk("folders", new string[] { "ParentFolderId" });
 		}

@@ -656,7 +656,7 @@ namespace ceo190K {
       return base.Un(orderSpec);
     }
   }
-  internal abstract class gVY : Ls {
+  internal abstract class QuerySlicerBase : IQuerySlicer {
     protected internal EvdeFen.Sql.IDataConnection T;
 
     protected internal INq<string, string[]> m =
@@ -759,7 +759,7 @@ namespace ceo190K {
     }
   }
 
-  internal class gVL : gVY {
+  internal class GraphQuerySlicer : QuerySlicerBase {
     public override void gk() {
       m.tk("events", new string[]{"calendarId"});
       m.tk("calendars", new string[] {"calendarGroupId"});

@@ -19,7 +19,7 @@ namespace ceo190K
             /// authentication properties for X* type authentication
             optionsbldr.Config(Sql.DbOptions.XAuthProperties, "User,Password");
             optionsbldr.Config(Sql.DbOptions.RequiredProperties, new String[] { "ImpersonationUser", "ImpersonationType", "SendMeetingInvitations", "ParentFolderName" });
-            optionsbldr.Config(Sql.DbOptions.QuerySlicer, new gIP());
+            optionsbldr.Config(Sql.DbOptions.QuerySlicer, new EwsQuerySlicer());
             optionsbldr.Config(Sql.DbOptions.SensitiveProperties, new String[] { "User", "Server" });
             this.j("ews", optionsbldr);
             Sql.DbOptionBuilder optionsbldr1 = new Sql.DbOptionBuilder();
@@ -30,7 +30,7 @@ namespace ceo190K
             optionsbldr1.Config(Sql.DbOptions.SQLCapabilityCriteria, YP.Q);
             optionsbldr1.Config(Sql.DbOptions.QueryEvaluation, typeof(gVH));
             optionsbldr1.Config(Sql.DbOptions.SensitiveProperties, new String[] { "Tenant" });
-            optionsbldr1.Config(Sql.DbOptions.QuerySlicer, new gVL());
+            optionsbldr1.Config(Sql.DbOptions.QuerySlicer, new GraphQuerySlicer());
             optionsbldr1.Config(Sql.DbOptions.RequiredProperties, new String[] { "UserId", "GroupId", "Filter", "QueryOptions", "InlineColumns", "InlineData", "DirectUrl" });
             this.j("msgraph", optionsbldr1);
         }
