@@ -3,12 +3,12 @@ using EvdeFen.Sql;
 using Xunit;
 
 namespace Exchange.Tests {
-	/// <summary>The WHERE of a Calendar query as the EWS restriction gId builds from it.</summary>
+	/// <summary>The WHERE of a Calendar query as the EWS restriction EwsRestrictionBuilder builds from it.</summary>
 	public class RestrictionTests {
 		private static string Restriction(string where, IrX view) {
 			SqlParser query = SqlParser.Parse("SELECT * FROM [Calendar] WHERE " + where);
 			CP columns = new CP(new Nb().GetColumns(null, null, "Calendar"));
-			return new gId(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
+			return new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
 		}
 
 		private const string Subject = "<t:FieldURI FieldURI=\"item:Subject\" />";

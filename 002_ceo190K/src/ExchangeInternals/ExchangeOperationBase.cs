@@ -15,7 +15,7 @@ namespace ceo190K {
 		protected internal SqlParser O;
 		protected internal string c = "";
 		protected internal CP djh = new CP();
-		protected internal gId U;
+		protected internal EwsRestrictionBuilder U;
 		protected internal IrX r;
 		protected internal IOH e = new IOH();
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
@@ -40,7 +40,7 @@ namespace ceo190K {
 				}
 			}
 			P = readOnly.ToArray();
-			U = new gId(statement, djh, O.GetStatementType(), false);
+			U = new EwsRestrictionBuilder(statement, djh, O.GetStatementType(), false);
 			U.enhancedSql = AL.tH(y.GetConnectionProperty("supportenhancedsql"), true);
 		}
 

@@ -3,7 +3,7 @@ namespace ceo190K
 	using EvdeFen.Sql;
 	using System;
 
-	internal class gId : md
+	internal class EwsRestrictionBuilder : md
 	{
 		private StatementType statementType;
 
@@ -28,7 +28,7 @@ namespace ceo190K
 
 		private INb<string> fieldValues = new INb<string>();
 
-		public gId(EvdeFen.Sql.SqlStatement statement, CP cache, StatementType type, bool skipUnsupported)
+		public EwsRestrictionBuilder(EvdeFen.Sql.SqlStatement statement, CP cache, StatementType type, bool skipUnsupported)
 		{
 			this.statement = statement;
 			this.cache = cache;
