@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>
 	/// ADD: creates one item from the columns of an INSERT through the EWS CreateItem operation.
 	/// </summary>
-	internal class gIs : gIA, IW, HV {
+	internal class ExchangeInsertOperation : ExchangeProcedureBase, IW, HV {
 		private IKd context;
 
 		public void R(IKd connection) {
@@ -25,7 +25,7 @@ namespace ceo190K {
 				int index = m(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.fM(xpath) ? gIA.N(base.c) + "/" + names[index] : xpath;
+					xpath = AL.fM(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
 					r.yh("fieldotherxpath#", xpath);
 					r.yh("fieldotherindex#", AL.tN(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.yh("fieldname#", names[index]);
@@ -63,7 +63,7 @@ namespace ceo190K {
 	/// DELETE: deletes the items a DELETE names, by ItemId or else by the items its WHERE finds,
 	/// through the EWS DeleteItem operation.
 	/// </summary>
-	internal class gIW : gIA, IW, HV {
+	internal class ExchangeDeleteOperation : ExchangeProcedureBase, IW, HV {
 		private IKd context;
 
 		public void R(IKd connection) {

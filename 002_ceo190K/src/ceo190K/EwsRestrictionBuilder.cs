@@ -567,9 +567,9 @@ namespace ceo190K
 								}
 								else
 								{
-									for (int i = 0; i < gIC.v.Length; i = i + 1)
+									for (int i = 0; i < ExchangeSelectOperation.v.Length; i = i + 1)
 									{
-										if (gIC.v[i].ToLower().Equals(text))
+										if (ExchangeSelectOperation.v[i].ToLower().Equals(text))
 										{
 											result = false;
 											return result;
@@ -584,7 +584,7 @@ namespace ceo190K
 										ColumnInfo columnInfo = columnInfos[j];
 										if (columnInfo.GetColumnName() != null && VVr.VH(columnInfo.GetColumnName(), text))
 										{
-											text3 = gIA.G(columnInfo);
+											text3 = ExchangeProcedureBase.G(columnInfo);
 											text3 = text3.ToLower();
 											text4 = columnInfo.GetExtraInfo("other:fieldURI");
 											text5 = columnInfo.GetExtraInfo("other:fieldIndex");
@@ -821,7 +821,7 @@ namespace ceo190K
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
 			if (AL.fM(result))
 			{
-				result = gIA.G(columnInfo);
+				result = ExchangeProcedureBase.G(columnInfo);
 			}
 			return result.ToLower();
 		}

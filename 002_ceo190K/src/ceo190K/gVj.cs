@@ -49,14 +49,14 @@ namespace ceo190K
             /// Setup the DB options
             u(G);
 
-            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(gIC));
-            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(gIs));
-            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(gIH));
-            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(gIW));
+            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(ExchangeSelectOperation));
+            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(ExchangeInsertOperation));
+            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateOperation));
+            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteOperation));
 
             I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(gIm));
             I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(gIN));
-            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(gIX));
+            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionOperation));
 
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchOperation));
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertOperation));

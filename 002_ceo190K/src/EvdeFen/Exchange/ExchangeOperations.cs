@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 namespace ceo190K
 {
 	// Represents the base operation in order to implement MIROREL features in a generic manner.
-	internal class gIN : gIA, IW, HV
+	internal class gIN : ExchangeProcedureBase, IW, HV
 	{
 		private IKd _oRequest;
 
@@ -116,7 +116,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.yh("fieldotherxpath#", fieldotherxpath);
@@ -164,7 +164,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.yh("fieldotherxpath#", fieldotherxpath);
 						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
@@ -240,7 +240,7 @@ namespace ceo190K
 	} // end class
 
 	// Adds attendees to a calendar item or updates existing ones.
-	internal class gIm : gIA, IW, HV
+	internal class gIm : ExchangeProcedureBase, IW, HV
 	{
 		private IKd _oRequest;
 

@@ -6,12 +6,12 @@ namespace ceo190K{
 /// The get object tries to find a 'folder' or an 'item' based upon the values present.
 /// it is hard to determine this upfront, so we need to do is as well.
 /// </summary>
-internal class gIC:gIA, IW,HV{
+internal class ExchangeSelectOperation:ExchangeProcedureBase, IW,HV{
   /// <summary>
   /// The recurrence arrays v, recurringValues, recurringTypeElements and recurringMasterValues are
   /// read by a shared index, so they must stay the same length and in matching order.
   /// </summary>
-  static gIC(){
+  static ExchangeSelectOperation(){
     calendarTables="calendar";
     v=new string[]{"IsRecurring"};
     recurringValues=new string[]{"true"};
@@ -141,10 +141,10 @@ internal class gIC:gIA, IW,HV{
       string val_folders=AL.tN(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
-      val_xpath=AL.fM(val_xpath)?gIA.N(base.c)+"/"+val_column:val_xpath;
+      val_xpath=AL.fM(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
-			if(!select.Equals("*")&&gIA.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
+			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
 				continue;
 			}
 			
@@ -413,7 +413,7 @@ internal class gIC:gIA, IW,HV{
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
-	            int recurringIndex=gIA.m(v,column);
+	            int recurringIndex=ExchangeProcedureBase.m(v,column);
 	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
 							context.Ul(AL.fb(column),value);
 						}
@@ -470,7 +470,7 @@ internal class gIC:gIA, IW,HV{
 						//deal with the odd item within a collection being indexed by id, whilst we normally use name
 						string value=GetIndexedValue(name,response);
 						string column=ResolveColumnName(name,key,response);
-						int recurringIndex=gIA.m(v,column);
+						int recurringIndex=ExchangeProcedureBase.m(v,column);
 						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
 						context.Ul(
 							AL.fb(column),

@@ -5,7 +5,7 @@ namespace ceo190K{
 /// <summary>
 /// Updates an existing entity.
 /// </summary>
-internal class gIH:gIA, IW,HV{
+internal class ExchangeUpdateOperation:ExchangeProcedureBase, IW,HV{
   private IKd context;
 
   public void R(IKd connection){
@@ -47,7 +47,7 @@ internal class gIH:gIA, IW,HV{
 	 	      // not an indexed series.
 	 	      xpath=xpath.Replace("#","");
 	      }
-	      xpath=AL.fM(xpath)?gIA.N(base.c)+"/"+names[index]:xpath;
+	      xpath=AL.fM(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
 		    r.yh("fieldotherxpath#",xpath);
 		    r.yh("fieldotherindex#",AL.tN(column.GetExtraInfo("other:FieldIndex"),""));
 		    r.yh("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));

@@ -9,7 +9,7 @@ namespace ceo190K {
 	/// ("query"), its table and the table's columns; r is the input handed to the EWS operation,
 	/// a copy of the context's input, and e collects the responses the operation returns.
 	/// </summary>
-	internal class gIA {
+	internal class ExchangeProcedureBase {
 		protected internal IKd w;
 		protected internal IDataConnection y;
 		protected internal SqlParser O;
