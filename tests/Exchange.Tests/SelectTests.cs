@@ -194,7 +194,7 @@ namespace Exchange.Tests {
 				IrX inputs = new IrX();
 				inputs.yh("operationname", "ewsUpdateFolder");
 				inputs.yh("FolderId", "F1");
-				IrX[] rows = Run(new gIN(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
+				IrX[] rows = Run(new ExchangeBaseOperation(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
 
 				Assert.Contains("<m:UpdateFolder", requests[1]);
 				Assert.Contains("<t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/>", requests[1]);
@@ -217,7 +217,7 @@ namespace Exchange.Tests {
 				IrX inputs = new IrX();
 				inputs.yh("name", "Bob");
 				inputs.yh("emailaddress", "bob@example.test");
-				IrX[] rows = Run(new gIm(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
+				IrX[] rows = Run(new OperationEWSAddAttendee(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
 
 				string update = requests[requests.Count - 1];
 				Assert.Contains("<m:UpdateItem", update);

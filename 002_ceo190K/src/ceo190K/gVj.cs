@@ -54,8 +54,8 @@ namespace ceo190K
             I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateOperation));
             I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteOperation));
 
-            I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(gIm));
-            I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(gIN));
+            I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(OperationEWSAddAttendee));
+            I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(ExchangeBaseOperation));
             I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionOperation));
 
             I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchOperation));

@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 namespace ceo190K
 {
 	// Represents the base operation in order to implement MIROREL features in a generic manner.
-	internal class gIN : ExchangeProcedureBase, IW, HV
+	internal class ExchangeBaseOperation : ExchangeProcedureBase, IW, HV
 	{
 		private IKd _oRequest;
 
@@ -240,7 +240,7 @@ namespace ceo190K
 	} // end class
 
 	// Adds attendees to a calendar item or updates existing ones.
-	internal class gIm : ExchangeProcedureBase, IW, HV
+	internal class OperationEWSAddAttendee : ExchangeProcedureBase, IW, HV
 	{
 		private IKd _oRequest;
 
