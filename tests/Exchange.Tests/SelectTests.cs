@@ -6,7 +6,7 @@ using Xunit;
 
 namespace Exchange.Tests {
 	/// <summary>
-	/// The SELECT procedure (ExchangeSelectOperation) over a local EWS endpoint: the WHERE becomes a FindItem
+	/// The SELECT procedure (ExchangeSelectProcedure) over a local EWS endpoint: the WHERE becomes a FindItem
 	/// restriction, the found items are read with GetItem and come back as rows.
 	/// </summary>
 	public class SelectTests {
@@ -34,7 +34,7 @@ namespace Exchange.Tests {
 		}
 
 		private static IrX[] Select(LocalEws ews, string sql, List<string> requests) {
-			return Run(new ExchangeSelectOperation(), ews, sql, null);
+			return Run(new ExchangeSelectProcedure(), ews, sql, null);
 		}
 
 		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
@@ -72,7 +72,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return request.Contains("<m:GetItem") ? GetItem() : Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new ExchangeUpdateOperation(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
+				IrX[] rows = Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
 
 				Assert.Equal(2, requests.Count);
 				Assert.Contains("<m:UpdateItem", requests[1]);
@@ -91,7 +91,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return Reply(request.Contains("<m:GetItem") ? "GetItem" : "UpdateItem", "<m:Items><t:Contact><t:ItemId Id=\"C1\" ChangeKey=\"CK1\"/></t:Contact></m:Items>");
 			})) {
-				Run(new ExchangeUpdateOperation(), ews, "UPDATE [Contacts] SET EmailAddress1 = 'bob@example.test', BusinessPhone = '555 0100' WHERE ItemId = 'C1'", "C1");
+				Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Contacts] SET EmailAddress1 = 'bob@example.test', BusinessPhone = '555 0100' WHERE ItemId = 'C1'", "C1");
 
 				string update = requests[requests.Count - 1];
 				Assert.Contains("<t:IndexedFieldURI FieldURI=\"contacts:EmailAddress\" FieldIndex=\"EmailAddress1\">", update);
@@ -107,7 +107,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return Reply("CreateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"NEW1\" ChangeKey=\"CK9\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new ExchangeInsertOperation(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
+				IrX[] rows = Run(new ExchangeInsertProcedure(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
 
 				Assert.Contains("<CreateItem", requests[0]);
 				Assert.Contains("<t:CalendarItem><t:Subject>Review</t:Subject><t:Location>Room 2</t:Location></t:CalendarItem>", requests[0]);
@@ -125,7 +125,7 @@ namespace Exchange.Tests {
 				if (request.Contains("<m:GetItem")) return GetItem();
 				return Reply("DeleteItem", "");
 			})) {
-				IrX[] rows = Run(new ExchangeDeleteOperation(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
+				IrX[] rows = Run(new ExchangeDeleteProcedure(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
 
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" />", requests[0]);
 				Assert.Contains("<m:DeleteItem", requests[requests.Count - 1]);
@@ -172,11 +172,11 @@ namespace Exchange.Tests {
 			List<string> requests = new List<string>();
 			string fault = string.Format(Envelope, "<m:FindItemResponse" + Messages + "><m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Error\"><m:MessageText>The specified object was not found in the store.</m:MessageText><m:ResponseCode>ErrorItemNotFound</m:ResponseCode></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse>");
 			using (LocalEws ews = new LocalEws(request => { requests.Add(request); return FindItem(); })) {
-				Run(new ExchangeTestConnectionOperation(), ews, null, null);
+				Run(new ExchangeTestConnectionProcedure(), ews, null, null);
 				Assert.Contains("<t:DistinguishedFolderId Id=\"inbox\"/>", requests[0]);
 			}
 			using (LocalEws ews = new LocalEws(request => fault)) {
-				Exception error = Assert.ThrowsAny<Exception>(() => Run(new ExchangeTestConnectionOperation(), ews, null, null));
+				Exception error = Assert.ThrowsAny<Exception>(() => Run(new ExchangeTestConnectionProcedure(), ews, null, null));
 				Assert.Contains("The specified object was not found in the store.", error.Message);
 			}
 		}

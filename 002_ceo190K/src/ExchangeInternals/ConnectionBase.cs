@@ -89,7 +89,7 @@ namespace ceo190K {
 			if (State != ConnectionState.Open) {
 				Open();
 			}
-			w.RunProcedure(new ExchangeTestConnectionOperation(), null);
+			w.RunProcedure(new ExchangeTestConnectionProcedure(), null);
 		}
 
 		/// <summary>

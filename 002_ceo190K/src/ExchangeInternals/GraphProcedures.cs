@@ -22,7 +22,7 @@ namespace ceo190K {
 	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
 	/// JSON rows.
 	/// </summary>
-	internal class GraphSearchOperation : ODataQueryHandler, IW {
+	internal class GraphSearchProcedure : ODataQueryHandler, IW {
 		public new void R(IKd h) {
 			L(h);
 			GraphQueryTranslator translator = new GraphQueryTranslator();
@@ -43,7 +43,7 @@ namespace ceo190K {
 	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
 	/// URL the Graph query translator gives; each entity the service returns is published.
 	/// </summary>
-	internal abstract class GraphWriteOperation : ODataRequestBuilder, IW, HV {
+	internal abstract class GraphWriteProcedure : ODataRequestBuilder, IW, HV {
 		protected internal GraphQueryTranslator t;
 		protected internal string table;
 
@@ -101,7 +101,7 @@ namespace ceo190K {
 		}
 	}
 
-	internal class GraphInsertOperation : GraphWriteOperation {
+	internal class GraphInsertProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
 			string url = t.B();
 			string entitySet = table.ToLower();
@@ -115,14 +115,14 @@ namespace ceo190K {
 		}
 	}
 
-	internal class GraphUpdateOperation : GraphWriteOperation {
+	internal class GraphUpdateProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
-	internal class GraphDeleteOperation : GraphWriteOperation {
+	internal class GraphDeleteProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.W("DELETE");
@@ -132,7 +132,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTTABLES: the Graph tables of the provider (those its procedures and slicers name), each with its href and entity type.</summary>
-	internal class GraphListTablesOperation : IW {
+	internal class GraphListTablesProcedure : IW {
 		private static readonly string[][] tables = {
 			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
@@ -140,7 +140,7 @@ namespace ceo190K {
 		public void R(IKd output) {
 			string root = gIF.V((Nb)output.nn("connection"));
 			foreach (string[] table in tables) {
-				GraphListViewsOperation.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
+				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}
 		}
 
@@ -150,7 +150,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
-	internal class GraphListColumnsOperation : ODataMetadataBuilder, IW {
+	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IW {
 		public new void R(IKd context) {
 			L(context);
 			string table = context.nU("tablename");

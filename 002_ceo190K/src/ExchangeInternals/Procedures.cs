@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>
 	/// ADD: creates one item from the columns of an INSERT through the EWS CreateItem operation.
 	/// </summary>
-	internal class ExchangeInsertOperation : ExchangeProcedureBase, IW, HV {
+	internal class ExchangeInsertProcedure : ExchangeProcedureBase, IW, HV {
 		private IKd context;
 
 		public void R(IKd connection) {
@@ -63,7 +63,7 @@ namespace ceo190K {
 	/// DELETE: deletes the items a DELETE names, by ItemId or else by the items its WHERE finds,
 	/// through the EWS DeleteItem operation.
 	/// </summary>
-	internal class ExchangeDeleteOperation : ExchangeProcedureBase, IW, HV {
+	internal class ExchangeDeleteProcedure : ExchangeProcedureBase, IW, HV {
 		private IKd context;
 
 		public void R(IKd connection) {

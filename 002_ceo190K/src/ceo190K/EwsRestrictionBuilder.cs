@@ -567,9 +567,9 @@ namespace ceo190K
 								}
 								else
 								{
-									for (int i = 0; i < ExchangeSelectOperation.v.Length; i = i + 1)
+									for (int i = 0; i < ExchangeSelectProcedure.v.Length; i = i + 1)
 									{
-										if (ExchangeSelectOperation.v[i].ToLower().Equals(text))
+										if (ExchangeSelectProcedure.v[i].ToLower().Equals(text))
 										{
 											result = false;
 											return result;

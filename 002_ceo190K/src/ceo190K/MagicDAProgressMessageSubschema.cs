@@ -4,7 +4,7 @@ using System.ComponentModel;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-  internal class GraphListViewsOperation : Vjb, IW {
+  internal class GraphListViewsProcedure : Vjb, IW {
     public void R(IKd output) {
       dda = false;
 

@@ -49,23 +49,23 @@ namespace ceo190K
             /// Setup the DB options
             u(G);
 
-            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(ExchangeSelectOperation));
-            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(ExchangeInsertOperation));
-            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateOperation));
-            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteOperation));
+            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(ExchangeSelectProcedure));
+            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(ExchangeInsertProcedure));
+            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateProcedure));
+            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteProcedure));
 
             I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(OperationEWSAddAttendee));
             I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(ExchangeBaseOperation));
-            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionOperation));
+            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchOperation));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertOperation));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateOperation));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(GraphListTablesOperation));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsOperation));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsOperation));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(GraphListTablesProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsProcedure));
 
             I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(gVb));
             I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(gVs));

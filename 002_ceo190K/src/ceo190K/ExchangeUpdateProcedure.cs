@@ -5,7 +5,7 @@ namespace ceo190K{
 /// <summary>
 /// Updates an existing entity.
 /// </summary>
-internal class ExchangeUpdateOperation:ExchangeProcedureBase, IW,HV{
+internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IW,HV{
   private IKd context;
 
   public void R(IKd connection){

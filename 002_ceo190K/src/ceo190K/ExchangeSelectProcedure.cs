@@ -6,12 +6,12 @@ namespace ceo190K{
 /// The get object tries to find a 'folder' or an 'item' based upon the values present.
 /// it is hard to determine this upfront, so we need to do is as well.
 /// </summary>
-internal class ExchangeSelectOperation:ExchangeProcedureBase, IW,HV{
+internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
   /// <summary>
   /// The recurrence arrays v, recurringValues, recurringTypeElements and recurringMasterValues are
   /// read by a shared index, so they must stay the same length and in matching order.
   /// </summary>
-  static ExchangeSelectOperation(){
+  static ExchangeSelectProcedure(){
     calendarTables="calendar";
     v=new string[]{"IsRecurring"};
     recurringValues=new string[]{"true"};
