@@ -83,7 +83,7 @@ namespace ceo190K {
 			request.yc("select", "itemid");
 			request.yc("filter", filter ?? "");
 			List<string> ids = new List<string>();
-			foreach (IrX item in w.Ug(new ggA(), request)) {
+			foreach (IrX item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
 					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.fM(item.nX(name))) {
 						ids.Add(item.nX(name));
@@ -104,7 +104,7 @@ namespace ceo190K {
 			request.yh("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
 			request.yh("fielduri#", "item:ItemId");
 			request.yh("fieldindex#", "");
-			foreach (IrX item in w.Ug(new ggW(), request)) {
+			foreach (IrX item in w.Ug(new GetItemOperation(), request)) {
 				if (!AL.fM(item.nX("ews:ChangeKey"))) {
 					return item.nX("ews:ChangeKey");
 				}
@@ -120,7 +120,7 @@ namespace ceo190K {
 			request.yc("folderid", folderId);
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
-			foreach (IrX item in w.Ug(new ggu(), request)) {
+			foreach (IrX item in w.Ug(new GetFolderOperation(), request)) {
 				if (!AL.fM(item.nX("ews:FolderChangeKey"))) {
 					return item.nX("ews:FolderChangeKey");
 				}

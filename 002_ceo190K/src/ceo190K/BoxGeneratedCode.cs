@@ -10,7 +10,7 @@ namespace ceo190K {
     using System.Data.CData.Exchange;
 
     
-    class ggC : gVz, IW {
+    class UpdateItemOperation : gVz, IW {
         
         public void R(IKd inputs) {
             O = inputs;

@@ -308,17 +308,17 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
     //a specific item is specified - do the operation directly here
     if(operation.Equals(getItemOperation)){
 			r.yh("ItemId",itemid);
-      context.ci(new ggW(),r,this);
+      context.ci(new GetItemOperation(),r,this);
 		}else if(operation.Equals(findItemOperation)){
 
-			context.ci(new ggA(),r,this);
+			context.ci(new FindItemOperation(),r,this);
 			calendarview_support=true;
 		
 		}else if(operation.Equals(getFolderOperation)){
-         context.ci(new ggu(),r,this);
+         context.ci(new GetFolderOperation(),r,this);
 		
     }else if(operation.Equals(findFolderOperation)){
-         context.ci(new ggb(),r,this);
+         context.ci(new FindFolderOperation(),r,this);
 		
 		
 		//unknown operation mapping for the assigned value
@@ -577,7 +577,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
     IrX request=context.qJ();
     AL.OW(r, request,false);//we must specify a selection list
     request.yh("select", "itemid");
-		IrX[] results=context.Ug(new ggA(),request);
+		IrX[] results=context.Ug(new FindItemOperation(),request);
     
     totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
     includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);

@@ -21,7 +21,7 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IW,HV{
     r.yh("select",select); 
     
     e.Clear();
-    connection.ci(new ggA(),r,this);
+    connection.ci(new FindItemOperation(),r,this);
   }
   
   public string c(){

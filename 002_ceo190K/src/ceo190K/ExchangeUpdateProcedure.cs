@@ -57,7 +57,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IW,HV{
     }
     
     e.Clear();
-    context.ci(new ggC(),r,this);
+    context.ci(new UpdateItemOperation(),r,this);
   }
   
   public string c(){

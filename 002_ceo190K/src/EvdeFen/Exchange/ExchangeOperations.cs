@@ -22,7 +22,7 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsMoveItem"))
 			{
-				oRet = new ggN();
+				oRet = new MoveItemOperation();
 			}
 			else if (sOperation.Equals("ewsCreateFolder"))
 			{
@@ -38,15 +38,15 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsGetFolder"))
 			{
-				oRet = new ggu();
+				oRet = new GetFolderOperation();
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				oRet = new ggd();
+				oRet = new GetUserOofSettingsOperation();
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				oRet = new ggs();
+				oRet = new GetAttachmentOperation();
 			}
 			else
 			{
@@ -344,7 +344,7 @@ namespace ceo190K
 				r.yc("emailaddress#" + (i + 1), _aAttendees.FP(i).GetEmailAddress());
 			}
 
-            _oRequest.ci(new ggC(), r, this);
+            _oRequest.ci(new UpdateItemOperation(), r, this);
 		}
 
         public void Ut(IrX result)
@@ -362,7 +362,7 @@ namespace ceo190K
 			INb<ctAttendee> l = new INb<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             IrX oHelper = _oRequest.qJ();
-            ggW op = new ggW();
+            GetItemOperation op = new GetItemOperation();
 			AL.OW(oHelper, r, false);
 			IrX[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");

@@ -67,10 +67,10 @@ namespace ceo190K {
           throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
-        // The folder element is named after the folder's type, so each type in ggb.b is tried,
+        // The folder element is named after the folder's type, so each type in FindFolderOperation.b is tried,
         // as GetFolder does: with "Folder" this gives .../Folders/Folder/FolderId, whose Id and
         // ChangeKey attributes become the output columns.
-        foreach (string folderType in ggb.b) {
+        foreach (string folderType in FindFolderOperation.b) {
           string folders = string.Format(GRID_BASE, folderType);
           responseSchema = new IOj();
           responseSchema.j(folders + "@Id", "FolderId");

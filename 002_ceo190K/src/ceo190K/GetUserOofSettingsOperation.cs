@@ -7,7 +7,7 @@ namespace ceo190K
     /// Reads a user's out-of-office settings with GetUserOofSettingsRequest and writes them as one
     /// row.
     /// </summary>
-    internal class ggd : gVz, IW
+    internal class GetUserOofSettingsOperation : gVz, IW
     {
         public void R(IKd mirorelBox)
         {

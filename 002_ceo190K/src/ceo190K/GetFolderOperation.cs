@@ -6,7 +6,7 @@ namespace ceo190K  {
 	/// Runs GetFolder on a single folder ID and maps the requested fields for each folder type the
 	/// response might hold.
 	/// </summary>
-	internal class ggu : gVz, IW {
+	internal class GetFolderOperation : gVz, IW {
 		private static string ResponsePath = "/Envelope/Body/GetFolderResponse/ResponseMessages/GetFolderResponseMessage";
 
 		public void R(IKd input) {
@@ -68,7 +68,7 @@ namespace ceo190K  {
 				}
 				
 				// Grab all of the fields for each type of folder, if present
-				string[] folderTypes = ggb.b;
+				string[] folderTypes = FindFolderOperation.b;
 				// The same field list is mapped again for each folder type, with "/Folder/" in
 				// each XPath swapped for that type, because the response element is named after
 				// the folder's type.

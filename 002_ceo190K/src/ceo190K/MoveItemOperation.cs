@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace ceo190K
 {
-   internal class ggN : gVz, IW
+   internal class MoveItemOperation : gVz, IW
    {
       /// <summary>
       /// Names that match this list, without regard to case, are sent as DistinguishedFolderId. Any
@@ -155,7 +155,7 @@ namespace ceo190K
       }
 
       /// <summary>
-      /// Finds a folder id by exact DisplayName match through a ggb query run on a copy of the box
+      /// Finds a folder id by exact DisplayName match through a FindFolderOperation query run on a copy of the box
       /// inputs. If several folders match, the last row with a display name wins.
       /// </summary>
       public string GetFolderID(IKd mirorelBox,string platform)
@@ -179,7 +179,7 @@ namespace ceo190K
             // or markup in the name stay part of the value.
             a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.nX("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
-            IrX[] processXRes = mirorelBox.Ug(new ggb(), a);
+            IrX[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
 
             for (int i = 0; i < processXRes.Length; i++)
             {
