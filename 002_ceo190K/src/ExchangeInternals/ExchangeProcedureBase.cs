@@ -46,7 +46,7 @@ namespace ceo190K {
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
 		public static string N(string table) {
-			return new gVz().A(table);
+			return new EwsOperationBase().A(table);
 		}
 
 		/// <summary>The position of a name in a list, case ignored; -1 when absent.</summary>

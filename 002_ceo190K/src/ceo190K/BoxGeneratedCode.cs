@@ -10,7 +10,7 @@ namespace ceo190K {
     using System.Data.CData.Exchange;
 
     
-    class UpdateItemOperation : gVz, IW {
+    class UpdateItemOperation : EwsOperationBase, IW {
         
         public void R(IKd inputs) {
             O = inputs;

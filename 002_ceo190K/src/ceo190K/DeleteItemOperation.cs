@@ -1,5 +1,5 @@
 namespace ceo190K {
-    internal class DeleteItemOperation : gVz, IW {
+    internal class DeleteItemOperation : EwsOperationBase, IW {
         public void R(IKd context) {
             O = context;
             gg parser = new gg(context);

@@ -1,5 +1,5 @@
 namespace ceo190K {
-    internal class FindFolderOperation : gVz, IW {
+    internal class FindFolderOperation : EwsOperationBase, IW {
         public void R(IKd context) {
             O = context;
             gg parser = new gg(context);

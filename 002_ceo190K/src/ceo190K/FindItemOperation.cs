@@ -8,7 +8,7 @@ namespace ceo190K  {
 	/// Runs a FindItem search over one folder, a named folder or all folders, returning either an
 	/// indexed page of items or a calendar date range.
 	/// </summary>
-	internal class FindItemOperation : gVz, IW {
+	internal class FindItemOperation : EwsOperationBase, IW {
 		public void R(IKd input) {
 			O = input;
 			gg parser = new gg(O);

@@ -6,7 +6,7 @@ namespace ceo190K  {
 	/// Fetches attachments by ID, returns their fields and content, and can write each file into
 	/// AttachmentFolder.
 	/// </summary>
-	internal class GetAttachmentOperation : gVz, IW {
+	internal class GetAttachmentOperation : EwsOperationBase, IW {
 		public void R(IKd input) {
 			O = input;
 			gg parser = new gg(input);

@@ -6,7 +6,7 @@ namespace ceo190K  {
 	/// Runs GetFolder on a single folder ID and maps the requested fields for each folder type the
 	/// response might hold.
 	/// </summary>
-	internal class GetFolderOperation : gVz, IW {
+	internal class GetFolderOperation : EwsOperationBase, IW {
 		private static string ResponsePath = "/Envelope/Body/GetFolderResponse/ResponseMessages/GetFolderResponseMessage";
 
 		public void R(IKd input) {

@@ -8,7 +8,7 @@ namespace ceo190K
    /// as rows. Attendee tables and Calendar or Tasks folders take separate paths after the response
    /// arrives.
    /// </summary>
-   internal class GetItemOperation : gVz, IW
+   internal class GetItemOperation : EwsOperationBase, IW
    {
       public void R(IKd mirorelBox)
       {

@@ -7,7 +7,7 @@ namespace ceo190K
     /// Reads a user's out-of-office settings with GetUserOofSettingsRequest and writes them as one
     /// row.
     /// </summary>
-    internal class GetUserOofSettingsOperation : gVz, IW
+    internal class GetUserOofSettingsOperation : EwsOperationBase, IW
     {
         public void R(IKd mirorelBox)
         {

@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace ceo190K
 {
-   internal class MoveItemOperation : gVz, IW
+   internal class MoveItemOperation : EwsOperationBase, IW
    {
       /// <summary>
       /// Names that match this list, without regard to case, are sent as DistinguishedFolderId. Any

@@ -1,7 +1,7 @@
 using System;
 
 namespace ceo190K {
-	internal class CreateFolderOperation : gVz, IW {
+	internal class CreateFolderOperation : EwsOperationBase, IW {
 		public void R( IKd input ) {
 			O = input;
 			gg output = new gg( O );
@@ -206,7 +206,7 @@ namespace ceo190K {
 		}
 	}
 
-	internal class CreateItemOperation : gVz, IW {
+	internal class CreateItemOperation : EwsOperationBase, IW {
 		public void R( IKd input ) {
 			O = input;
 			gg output = new gg( O );
@@ -476,7 +476,7 @@ namespace ceo190K {
 		}
 	}
 
-	internal class DeleteFolderOperation : gVz, IW {
+	internal class DeleteFolderOperation : EwsOperationBase, IW {
 		public void R( IKd input ) {
 			O = input;
 			gg output = new gg( input );

@@ -10,7 +10,7 @@ namespace ceo190K {
   /// Sends an existing item through the EWS SendItem operation and, unless told otherwise, saves a
   /// copy to a folder; the response class, code and text become the output row.
   /// </summary>
-  class ExchangeSendItem : gVz, IW {
+  class ExchangeSendItem : EwsOperationBase, IW {
 
     /// <summary>
     /// Builds the SOAP request, sends it and parses the reply; a SOAP fault in the reply is turned

@@ -10,7 +10,7 @@ namespace ceo190K {
   /// Changes properties of one folder through EWS UpdateFolder and returns the new folder id and
   /// change key.
   /// </summary>
-  class ExchangeUpdateFolder : gVz, IW {
+  class ExchangeUpdateFolder : EwsOperationBase, IW {
 
     public void R(IKd mirorel) {
       O = mirorel;

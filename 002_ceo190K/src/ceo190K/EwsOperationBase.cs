@@ -10,7 +10,7 @@ namespace ceo190K
     /// <summary>
     /// Helpers for building Exchange web service requests.
     /// </summary>
-    internal class gVz
+    internal class EwsOperationBase
     {
         /// <summary>
         /// The web request 
