@@ -29,7 +29,7 @@ namespace Exchange.Tests {
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");
 			data.SetConnectionProperty("oauthaccesstoken", "TOKEN");
-			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			Connection connection = new Connection(data, ExchangeProviderConfig.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
 			connection.Open();
 			return connection;
 		}

@@ -13,7 +13,7 @@ namespace Exchange.Tests {
 	/// <summary>
 	/// The public classes the add-in reads Exchange through. No licence validator is to be had, so
 	/// the public connection refuses to open; the jobs run behind that check on the data connection,
-	/// the data-access chain (gVj.m) and the public data reader.
+	/// the data-access chain (ExchangeProviderConfig.m) and the public data reader.
 	/// </summary>
 	public class PublicClassTests {
 		[Fact]
@@ -53,7 +53,7 @@ namespace Exchange.Tests {
 			data.SetConnectionProperty("authscheme", "NONE");
 			data.SetConnectionProperty("platform", "Exchange2013");
 			data.SetConnectionProperty("pagesize", "1000"); // the connection's default (PageSize)
-			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			Connection connection = new Connection(data, ExchangeProviderConfig.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
 			connection.Open();
 			Statement statement = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql);
 			return statement.ExecuteResultSet(parameters ?? new QueryParameterCollection());

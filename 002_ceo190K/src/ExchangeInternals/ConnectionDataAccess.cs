@@ -4,7 +4,7 @@ namespace ceo190K {
 	public abstract partial class Wj {
 		/// <summary>
 		/// The data access the engine runs this connection's statements through: the part's chain
-		/// (gVj.m), with the enhanced-SQL layers when SupportEnhancedSQL is on.
+		/// (ExchangeProviderConfig.m), with the enhanced-SQL layers when SupportEnhancedSQL is on.
 		/// </summary>
 		internal override IDataAccess GetDataAccess() {
 			return DataConnection.iO();

@@ -5,7 +5,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>
-	/// The bottom of the data access chain (gVj.m): runs each statement by the procedure gVj.I
+	/// The bottom of the data access chain (ExchangeProviderConfig.m): runs each statement by the procedure ExchangeProviderConfig.I
 	/// registers for it, on the data connection (Nb.RunProcedure). SELECT, INSERT (ADD), UPDATE and
 	/// DELETE on a table run the procedure of that name; INSERT and UPDATE on an attendee table
 	/// (Calendar_RequiredAttendees, Calendar_OptionalAttendees) run INSERTUPDATEATTENDEES; EXEC runs
@@ -24,11 +24,11 @@ namespace ceo190K {
 			get { return (Nb)connection; }
 		}
 
-		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, gVt), else the provider's.</summary>
+		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, ExchangeSchemaOptions), else the provider's.</summary>
 		public override DbOption GetDbOption() {
-			Type extension = gVj.G.GetConfigAsObject(DbOptions.ProviderOptionsExtensionClass) as Type;
-			DbOption options = extension == null ? null : ((rt)Activator.CreateInstance(extension)).Options(connection);
-			return options ?? gVj.G.Build();
+			Type extension = ExchangeProviderConfig.G.GetConfigAsObject(DbOptions.ProviderOptionsExtensionClass) as Type;
+			DbOption options = extension == null ? null : ((ProviderOptionsExtension)Activator.CreateInstance(extension)).Options(connection);
+			return options ?? ExchangeProviderConfig.G.Build();
 		}
 		public override TableInfo[] GetTables(string catalog, string schema, string table) { return connection.GetTables(catalog, schema, table); }
 		public override TableInfo[] GetViews(string catalog, string schema, string view) { return connection.GetViews(catalog, schema, view); }
@@ -165,7 +165,7 @@ namespace ceo190K {
 		private static string Named(string procedure, bool graph) {
 			string suffix = "." + procedure.ToUpperInvariant();
 			string found = null;
-			foreach (string key in gVj.I.Keys) {
+			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				if (key.EndsWith(suffix, StringComparison.Ordinal)) {
 					if (key.StartsWith(graph ? GraphOperations : Operations, StringComparison.Ordinal)) {
 						return key;
@@ -180,7 +180,7 @@ namespace ceo190K {
 		}
 
 		internal static IW Procedure(string key) {
-			Type type = gVj.I.E(key);
+			Type type = ExchangeProviderConfig.I.E(key);
 			if (type == null) {
 				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));
 			}
@@ -318,7 +318,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The outermost layer (gVj.m): each parameter of the statement takes the value of the command's
+	/// The outermost layer (ExchangeProviderConfig.m): each parameter of the statement takes the value of the command's
 	/// parameter of its name before a layer below reads the statement or sends a request; the
 	/// metadata tables (sys_...) read the parameters themselves (MetadataDataAccess).
 	/// </summary>

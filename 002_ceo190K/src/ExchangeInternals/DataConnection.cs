@@ -144,10 +144,10 @@ namespace ceo190K {
 			Log(message);
 		}
 
-		/// <summary>The data access chain the connection's statements run through (gVj.m).</summary>
+		/// <summary>The data access chain the connection's statements run through (ExchangeProviderConfig.m).</summary>
 		internal IDataAccess iO() {
 			DataAccessOptions options = AL.tH(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
-			return gVj.m(this, options);
+			return ExchangeProviderConfig.m(this, options);
 		}
 
 		/// <summary>The extension that names the data types (none: the type names are the engine's).</summary>
@@ -156,26 +156,26 @@ namespace ceo190K {
 		}
 
 		internal DbOption bZ() {
-			return gVj.G.Build();
+			return ExchangeProviderConfig.G.Build();
 		}
 
 		internal bool ev(DbOptions option, bool defaultValue) {
-			return gVj.G.GetConfigAsBoolean(option, defaultValue);
+			return ExchangeProviderConfig.G.GetConfigAsBoolean(option, defaultValue);
 		}
 
 		internal string eR(DbOptions option, string defaultValue) {
-			return gVj.G.GetConfigAsString(option, defaultValue);
+			return ExchangeProviderConfig.G.GetConfigAsString(option, defaultValue);
 		}
 
 		/// <summary>An option as a list text (a list option joined by commas).</summary>
 		internal string r(DbOptions option) {
-			object value = gVj.G.GetConfigAsObject(option, null);
+			object value = ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 			string[] list = value as string[];
 			return list != null ? string.Join(",", list) : (string)value;
 		}
 
 		internal object II(DbOptions option) {
-			return gVj.G.GetConfigAsObject(option, null);
+			return ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 		}
 
 		/// <summary>Whether the provider's capability list (bEd.I) names the capability.</summary>
@@ -399,10 +399,10 @@ namespace ceo190K {
 			throw new bA("", XI.u("The table [{0}] does not exist.", table));
 		}
 
-		/// <summary>The procedures EXEC runs: the operations gVj registers, each under the last part of its key, once.</summary>
+		/// <summary>The procedures EXEC runs: the operations ExchangeProviderConfig registers, each under the last part of its key, once.</summary>
 		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
 			List<SpInfo> found = new List<SpInfo>();
-			foreach (string key in gVj.I.Keys) {
+			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				string name = key.Substring(key.LastIndexOf('.') + 1);
 				if ((AL.fM(procedure) || ItW.I(name, procedure)) && !found.Exists(p => ItW.I(p.GetProcedureName(), name))) {
 					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));

@@ -92,7 +92,7 @@ namespace ceo190K {
 	/// The options of each schema (ProviderOptionsExtensionClass): Initialize registers a builder per
 	/// schema name (j), yq names the connection's schema, Options gives the options of that schema.
 	/// </summary>
-	internal class rt {
+	internal class ProviderOptionsExtension {
 		private readonly INq<string, DbOptionBuilder> schemas = new INq<string, DbOptionBuilder>();
 		private IDataConnection connection;
 

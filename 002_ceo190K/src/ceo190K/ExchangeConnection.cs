@@ -970,7 +970,7 @@ namespace System.Data.CData.Exchange {
 			info.Add("AppCfg", bEd.T("AppCfg") );
 			// Besides the fixed keys, the preferred cache options entry is keyed by the option's
 			// own name.
-			info.Add(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions.ToString(), gVj.G.GetConfigAsString(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions));
+			info.Add(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions.ToString(), ExchangeProviderConfig.G.GetConfigAsString(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions));
 			return info;
 		}
 		object IServiceProvider.GetService( Type serviceType ) {

@@ -730,12 +730,12 @@ namespace ceo190K {
 			Pr options = new Pr();
 			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
 			options.o = false;
-			options.k = gVj.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
+			options.k = ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
 			tV tables;
 			bool condition;
 			try
 			{
-				condition = gVj.G.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) == null;
+				condition = ExchangeProviderConfig.G.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) == null;
 				if (condition)
 				{
 					tables = this.dataConnection.l(catalog, schema, table, tableTypes, options);
@@ -2030,7 +2030,7 @@ namespace ceo190K {
 		/// </summary>
 		private static INb<ExtraColumn> ParseExtraColumns(EvdeFen.Sql.DbOptions option)
 		{
-			string[] values = gVj.G.GetConfigAsStringArray(option);
+			string[] values = ExchangeProviderConfig.G.GetConfigAsStringArray(option);
 			bool condition = values == null;
 			if (condition)
 			{
@@ -2343,7 +2343,7 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("SUPPORTS_BATCH_OPERATIONS", this.dataConnection.IV("bulkinsert") || this.dataConnection.IV("bulkupdate") || this.dataConnection.IV("bulkdelete") ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
-			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", gVj.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
 			INb<IrX> result = rows;
 			return result;
 		}
@@ -2360,7 +2360,7 @@ namespace ceo190K {
 				for (int i = 0; i < options.Length; i++)
 				{
 					EvdeFen.Sql.DbOptions option = (EvdeFen.Sql.DbOptions)options.GetValue(i);
-					object value = gVj.G.GetConfigAsObject(option);
+					object value = ExchangeProviderConfig.G.GetConfigAsObject(option);
 					condition = value != null;
 					if (condition)
 					{

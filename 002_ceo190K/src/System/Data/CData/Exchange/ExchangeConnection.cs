@@ -316,7 +316,7 @@ namespace System.Data.CData.Exchange {
 		public new ExchangeTransaction BeginTransaction(IsolationLevel isolationLevel) {
 			// When transactions are unsupported, the transaction object is created without opening
 			// the connection or touching the data connection.
-			if (gVj.G.GetConfigAsBoolean(DbOptions.SupportTransaction, false)) {
+			if (ExchangeProviderConfig.G.GetConfigAsBoolean(DbOptions.SupportTransaction, false)) {
 				try {
 					// A closed connection is opened implicitly to begin the transaction.
 					if (State != ConnectionState.Open) {

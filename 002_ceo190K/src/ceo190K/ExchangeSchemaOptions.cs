@@ -7,12 +7,12 @@ namespace ceo190K
     using System.Windows.Forms;
 
 
-    internal class gVt : rt
+    internal class ExchangeSchemaOptions : ProviderOptionsExtension
     {
         public override void Initialize()
         {
             Sql.DbOptionBuilder optionsbldr = new Sql.DbOptionBuilder();
-            optionsbldr.Copy(gVj.G);
+            optionsbldr.Copy(ExchangeProviderConfig.G);
             /// You can override any options here you want. 
             optionsbldr.Config(Sql.DbOptions.NormalizationOptions, Sql.NormalizationOption.AddToDefaultNormalizations("-CriteriaWithSubQuery"));
             optionsbldr.Config(Sql.DbOptions.DateTimeFormats, new String[] { "yyyy-MM-dd'T'HH:mm:sszzz", "dd/MM/yyyy hh:mmaa", "yyyy-MM-ddZZZZ" });
@@ -23,7 +23,7 @@ namespace ceo190K
             optionsbldr.Config(Sql.DbOptions.SensitiveProperties, new String[] { "User", "Server" });
             this.j("ews", optionsbldr);
             Sql.DbOptionBuilder optionsbldr1 = new Sql.DbOptionBuilder();
-            gVj.u(optionsbldr1);
+            ExchangeProviderConfig.u(optionsbldr1);
             optionsbldr1.Config(Sql.DbOptions.DateTimeFormats, new String[] { "yyyy-MM-dd'T'HH:mm:ss.fffzzz" });
             optionsbldr1.Config(Sql.DbOptions.NormalizationOptions, Sql.NormalizationOption.DEFAULT_NORMALIZATIONS);
 

@@ -6,7 +6,7 @@ namespace ceo190K
     using System.Data.Common;
     using System.Windows.Forms;
 
-    internal class gVj
+    internal class ExchangeProviderConfig
     {
         /// <summary>
         /// Returns the DataAccess wrapper for the connection.
@@ -44,7 +44,7 @@ namespace ceo190K
         public static INq<string, Type> I = new INq<string, Type>();
         public static INq<string, Type> C = null;
         public static Sql.DbOptionBuilder G = new Sql.DbOptionBuilder();
-        static gVj()
+        static ExchangeProviderConfig()
         {
             /// Setup the DB options
             u(G);
@@ -97,7 +97,7 @@ namespace ceo190K
             optionsbldr.Config(Sql.DbOptions.HasEmbeddedOAuthToken, true);
             optionsbldr.Config(Sql.DbOptions.UseOAuth, "*");
 
-            optionsbldr.Config(Sql.DbOptions.ProviderOptionsExtensionClass, typeof(gVt));
+            optionsbldr.Config(Sql.DbOptions.ProviderOptionsExtensionClass, typeof(ExchangeSchemaOptions));
         }
     }
 }
