@@ -1,6 +1,6 @@
 using System;
 namespace ceo190K {
-    internal partial class bEN {
+    internal partial class RecordEnumerator {
         private const int RecordSize = 12;
 
         /// <summary>

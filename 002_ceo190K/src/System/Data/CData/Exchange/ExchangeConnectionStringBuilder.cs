@@ -13,7 +13,7 @@ namespace System.Data.CData.Exchange {
     /// <summary>
     /// Builds and parses connection strings for the Exchange data provider. The names, display
     /// names, defaults, candidate values and types of its properties come from the part's property
-    /// table (bEN, edition "ado"); hidden settings of the other editions' tables are kept aside as
+    /// table (RecordEnumerator, edition "ado"); hidden settings of the other editions' tables are kept aside as
     /// undocumented properties and written after the known keys.
     /// </summary>
     [TypeConverter(typeof(ExchangeConnectionStringBuilderPropertySorter))]
@@ -31,7 +31,7 @@ namespace System.Data.CData.Exchange {
         private Dictionary<string, string> _undocumentedProperties;
 
         static ExchangeConnectionStringBuilder() {
-            bEN rows = new bEN("ado", false);
+            RecordEnumerator rows = new RecordEnumerator("ado", false);
             rows.Reset();
             while (rows.MoveNext()) {
                 string name = (string)rows.Current;
@@ -40,7 +40,7 @@ namespace System.Data.CData.Exchange {
             }
             // The hidden rows of another edition's table are the settings that are accepted but
             // not shown.
-            bEN hidden = new bEN("cloudhub", true);
+            RecordEnumerator hidden = new RecordEnumerator("cloudhub", true);
             hidden.Reset();
             while (hidden.MoveNext()) {
                 string name = (string)hidden.Current;

@@ -1,6 +1,6 @@
 namespace ceo190K
 {
-    internal partial class bEN : System.Collections.IEnumerator
+    internal partial class RecordEnumerator : System.Collections.IEnumerator
     {
         /// <summary>
         /// Single-character operator and separator tokens; "&lt;" and "&gt;" are also prefixes of

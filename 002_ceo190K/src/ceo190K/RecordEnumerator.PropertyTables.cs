@@ -3,7 +3,7 @@ using System.Collections.Generic;
 
 namespace ceo190K
 {
-    internal partial class bEN : System.Collections.IEnumerator
+    internal partial class RecordEnumerator : System.Collections.IEnumerator
     {
         // Each property is described by twelve cells: name, display name, default value,
         // allowed values, description, required, category, type, visible, sensitive,
@@ -186,7 +186,7 @@ namespace ceo190K
         /// Builds all five tables on every construction, each as a fresh array, and then picks one
         /// by edition name, ignoring case.
         /// </summary>
-        public bEN(string edition, bool flag)
+        public RecordEnumerator(string edition, bool flag)
         {
             // F is the described set unaltered: all 64 rows (768 cells), every description kept,
             // the %APPDATA% defaults kept, and no internal rows. It is the only table holding
