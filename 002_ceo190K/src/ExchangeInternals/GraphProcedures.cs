@@ -163,7 +163,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
-	internal class gVb : IW {
+	internal class GraphGetOAuthAccessTokenProcedure : IW {
 		public void R(IKd context) {
 			IrX outputs = Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
@@ -184,9 +184,9 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
-	internal class gVs : IW {
+	internal class GraphGetOAuthAuthorizationUrlProcedure : IW {
 		public void R(IKd context) {
-			IrX outputs = gVb.Outputs(context);
+			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
 
@@ -196,9 +196,9 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
-	internal class gVV : IW {
+	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IW {
 		public void R(IKd context) {
-			IrX outputs = gVb.Outputs(context);
+			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}
 
@@ -208,7 +208,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>DISMISSEVENTREMINDER: dismisses the reminder of an event.</summary>
-	internal class gIr : gIY {
+	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string eventId = w.nX("EventId");
 			if (AL.fM(eventId)) {
@@ -219,7 +219,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>FORWARDMAIL: forwards a message to recipients (ToRecipients, ';' between them) with a comment.</summary>
-	internal class gVE : gIY {
+	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string messageId = w.nX("MessageId");
 			if (AL.fM(messageId)) {
@@ -238,7 +238,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
-	internal class gIL : gIY {
+	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
@@ -252,7 +252,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
-	internal class gIq : gIY {
+	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {

@@ -50,7 +50,7 @@ namespace ceo190K {
 				if (value == null) {
 					builder.lq("null");
 				} else if (kind == F) {
-					// A literal list is built with a comma after every entry (gVr): the comma before its closing bracket goes.
+					// A literal list is built with a comma after every entry (GraphSendMailProcedure): the comma before its closing bracket goes.
 					builder.lq(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
 					builder.lq("\"").lq(AL.fv(value)).lq("\"");

@@ -67,23 +67,23 @@ namespace ceo190K
             I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsProcedure));
             I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(gVb));
-            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(gVs));
-            I.tk("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(gVV));
+            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(GraphGetOAuthAccessTokenProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(GraphGetOAuthAuthorizationUrlProcedure));
+            I.tk("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(GraphGetAdminOAuthAuthorizationUrlProcedure));
 
 #if CREATESCHEMA // Xg, which writes a table's schema file, is not in the first commit
             I.tk("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
 #endif
-            I.tk("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(gIL));
-            I.tk("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(gIr));
-            I.tk("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(gIq));
-            I.tk("MELMETRO.OUTLOOKADOOPS.FORWARDMAIL", typeof(gVE));
-            I.tk("MELMETRO.OUTLOOKADOOPS.MOVEMAIL", typeof(gVN));
-            I.tk("MELMETRO.OUTLOOKADOOPS.REPLYTOMESSAGE", typeof(gVK));
-            I.tk("MELMETRO.OUTLOOKADOOPS.RESPONDTOEVENT", typeof(gVF));
-            I.tk("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(gVr));
-            I.tk("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(gVq));
-            I.tk("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(gVO));
+            I.tk("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(GraphAddAttachmentsProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(GraphDismissEventReminderProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(GraphDownloadAttachmentsProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.FORWARDMAIL", typeof(GraphForwardMailProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.MOVEMAIL", typeof(GraphMoveMailProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.REPLYTOMESSAGE", typeof(GraphReplyToMessageProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.RESPONDTOEVENT", typeof(GraphRespondToEventProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(GraphSendMailProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(GraphSnoozeEventReminderProcedure));
+            I.tk("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(GraphTestConnectionProcedure));
         }
 
         /// <summary>

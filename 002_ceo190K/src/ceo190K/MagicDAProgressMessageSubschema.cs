@@ -53,7 +53,7 @@ namespace ceo190K {
       return result;
     }
   }
-  internal class gVN : gIY {
+  internal class GraphMoveMailProcedure : GraphJsonProcedure {
     private string resultPath;
     public override void gs() {
       resultPath = "/json/";
@@ -769,7 +769,7 @@ namespace ceo190K {
       m.tk("eventattachments", new string[] {"eventId"});
     }
   }
-  internal class gVK : gIY {
+  internal class GraphReplyToMessageProcedure : GraphJsonProcedure {
     public override void gs() {
       string url = w.nX("url");
       string Comment = w.nX("Comment");
@@ -798,7 +798,7 @@ namespace ceo190K {
     }
   }
 
-  internal class gVF : gIY {
+  internal class GraphRespondToEventProcedure : GraphJsonProcedure {
     internal static byte[] sm;
     public override void gs() {
       string url = w.nX("url");

@@ -8,7 +8,7 @@ namespace ceo190K
     /// <summary>
     /// Snoozes the reminder of an event through Microsoft Graph.
     /// </summary>
-    internal class gVq : gIY
+    internal class GraphSnoozeEventReminderProcedure : GraphJsonProcedure
     {
         /// <summary>
         /// Builds the request for the SnoozeEventReminder method.

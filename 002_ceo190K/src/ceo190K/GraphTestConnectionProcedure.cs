@@ -8,7 +8,7 @@ namespace ceo190K
     /// <summary>
     /// Tests the connection to Microsoft Graph.
     /// </summary>
-    internal class gVO : VjN, IW
+    internal class GraphTestConnectionProcedure : VjN, IW
     {
         /// <summary>
         /// Authenticates and sends a test request to Microsoft Graph.

@@ -5,7 +5,7 @@ namespace ceo190K{
 /// <summary>
 /// Base class for commands sent as JSON requests to the service
 /// </summary>
-internal class gIY:ODataRequestBuilder,IW{
+internal class GraphJsonProcedure:ODataRequestBuilder,IW{
   protected internal string g;
 	protected internal string M;
 	protected internal string f;

@@ -8,7 +8,7 @@ namespace ceo190K
     /// <summary>
     /// Sends a new mail message or an existing draft through Microsoft Graph.
     /// </summary>
-    internal class gVr : gIY
+    internal class GraphSendMailProcedure : GraphJsonProcedure
     {
         /// <summary>
         /// Builds the request that sends the mail message.
