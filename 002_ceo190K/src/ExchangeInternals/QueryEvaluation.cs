@@ -10,8 +10,8 @@ namespace ceo190K {
 	/// for the OFFSET; what a part refuses is left to the engine (the answer is then partial, or
 	/// none when set with f). By default every part is taken.
 	/// </summary>
-	internal class YP : IQueryEvaluation {
-		public static readonly YP Q = new YP();
+	internal class QueryEvaluatorBase : IQueryEvaluation {
+		public static readonly QueryEvaluatorBase Q = new QueryEvaluatorBase();
 		protected internal IDataConnection U;
 		/// <summary>Whether the LIMIT and the ORDER BY are taken.</summary>
 		protected internal bool w = true;

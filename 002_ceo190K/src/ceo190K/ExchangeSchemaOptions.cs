@@ -27,8 +27,8 @@ namespace ceo190K
             optionsbldr1.Config(Sql.DbOptions.DateTimeFormats, new String[] { "yyyy-MM-dd'T'HH:mm:ss.fffzzz" });
             optionsbldr1.Config(Sql.DbOptions.NormalizationOptions, Sql.NormalizationOption.DEFAULT_NORMALIZATIONS);
 
-            optionsbldr1.Config(Sql.DbOptions.SQLCapabilityCriteria, YP.Q);
-            optionsbldr1.Config(Sql.DbOptions.QueryEvaluation, typeof(gVH));
+            optionsbldr1.Config(Sql.DbOptions.SQLCapabilityCriteria, QueryEvaluatorBase.Q);
+            optionsbldr1.Config(Sql.DbOptions.QueryEvaluation, typeof(GraphCapabilityEvaluator));
             optionsbldr1.Config(Sql.DbOptions.SensitiveProperties, new String[] { "Tenant" });
             optionsbldr1.Config(Sql.DbOptions.QuerySlicer, new GraphQuerySlicer());
             optionsbldr1.Config(Sql.DbOptions.RequiredProperties, new String[] { "UserId", "GroupId", "Filter", "QueryOptions", "InlineColumns", "InlineData", "DirectUrl" });

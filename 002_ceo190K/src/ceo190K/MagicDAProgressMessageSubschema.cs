@@ -619,7 +619,7 @@ namespace ceo190K {
     public static gVX dkf = new gVX();
   }
 
-  internal class gVH : Vju {
+  internal class GraphCapabilityEvaluator : QueryCapabilityEvaluator {
     private EvdeFen.Sql.SqlQueryStatement statement = null;
     protected internal override IQueryEvaluationResult UF(SqlQueryStatement queryStatement) {
       v = true;

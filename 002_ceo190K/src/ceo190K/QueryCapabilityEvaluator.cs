@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vju : YP {
+	internal class QueryCapabilityEvaluator : QueryEvaluatorBase {
 		protected internal SqlTable p;
 		private SqlQueryStatement statement;
 		protected internal override IQueryEvaluationResult UF(SqlQueryStatement query) {
