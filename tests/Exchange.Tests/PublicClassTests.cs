@@ -97,7 +97,7 @@ namespace Exchange.Tests {
 			}
 		}
 
-		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused, on Graph too before the dependency layer (gVC) reads the table's $metadata.</summary>
+		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused, on Graph too before the dependency layer (GraphDependencyFilterDataAccess) reads the table's $metadata.</summary>
 		[Fact]
 		public void AParameterisedDeleteDeletesTheItemGivenOnly() {
 			List<string> requests = new List<string>();

@@ -212,7 +212,7 @@ namespace ceo190K {
 		public override void gs() {
 			string eventId = w.nX("EventId");
 			if (AL.fM(eventId)) {
-				throw gVX.K("500", "Column {0} is required", "EventId");
+				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
 			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
 		}
@@ -223,7 +223,7 @@ namespace ceo190K {
 		public override void gs() {
 			string messageId = w.nX("MessageId");
 			if (AL.fM(messageId)) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
 			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
@@ -242,7 +242,7 @@ namespace ceo190K {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
 			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.tN(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
@@ -256,7 +256,7 @@ namespace ceo190K {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			g = w.nX("url") + O + owner + "/attachments";
 			f = "GET";

@@ -22,7 +22,7 @@ namespace ceo190K
                 Sql.IDataAccess svc = ignsa;
                 if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
                 {
-                    svc = new gVC(connection, ignsa);
+                    svc = new GraphDependencyFilterDataAccess(connection, ignsa);
                 }
                 return new ParameterBindingDataAccess(connection, svc);
             }

@@ -73,13 +73,13 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IW{
     // If gIK.r holds for this connection, UserId is required, and the query fails when it is
     // empty.
     if(gIK.r(connection) && AL.fM(connection.GetConnectionProperty("UserId"))){
-      throw gVX.K("500","Required Input or Connection Property: [{0}] is missing, or not supported by this query.",new object[]{"UserId"});
+      throw GraphResources.K("500","Required Input or Connection Property: [{0}] is missing, or not supported by this query.",new object[]{"UserId"});
     }
 
 		// UserId and GroupId cannot both be set, because the route prefix can name only one
 		// mailbox owner.
 		if (!AL.fM(connection.GetConnectionProperty("UserId")) && !AL.fM(connection.GetConnectionProperty("GroupId"))) {
-			throw gVX.K("500", "Only one of the properties UserId or GroupId should be specified in the connection string.", new object[] {});
+			throw GraphResources.K("500", "Only one of the properties UserId or GroupId should be specified in the connection string.", new object[] {});
 		}
     
 		if(!AL.fM(connection.GetConnectionProperty("UserId"))){

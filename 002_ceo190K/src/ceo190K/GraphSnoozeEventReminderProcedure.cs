@@ -23,7 +23,7 @@ namespace ceo190K
                 Object[] args;
                 
                 args = new Object[] { "EventId" };
-                throw gVX.K("500", "Column {0} is required", args);
+                throw GraphResources.K("500", "Column {0} is required", args);
             }
 
             String localTime = w.nX("dateTime");
@@ -33,7 +33,7 @@ namespace ceo190K
                 Object[] args;
                 
                 args = new Object[] { "DateTime and TimeZone" };
-                throw gVX.K("500", "Columns {0} are required", args);
+                throw GraphResources.K("500", "Columns {0} are required", args);
             }
             AI prompt = AI.j(localTime);
             localTime = prompt.yj("");

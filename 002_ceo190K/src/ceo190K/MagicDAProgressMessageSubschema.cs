@@ -233,7 +233,7 @@ namespace ceo190K {
       } else if (djw != null &&
         AL.fM(ms.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
         AL.tH(i.GetExtraInfo("other:requiredReferenceId"), false)) {
-        throw gVX.K("500", "Column {0} is required", djw.GetColumnName());
+        throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
         result = dju.ToLower();
       }
@@ -243,10 +243,10 @@ namespace ceo190K {
         hrefType = "id";
         if (AL.tS(dju, "EventInstances")) {
           if (s.ContainsKey("start_datetime") == false) {
-            throw gVX.K("500", "Column {0} is required", "Start_DateTime");
+            throw GraphResources.K("500", "Column {0} is required", "Start_DateTime");
           }
           if (s.ContainsKey("end_datetime") == false) {
-            throw gVX.K("500", "Column {0} is required", "End_DateTime");
+            throw GraphResources.K("500", "Column {0} is required", "End_DateTime");
           }
 
           sr = D(dju);
@@ -283,7 +283,7 @@ namespace ceo190K {
         if (AL.fM(ms.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
           recordId = ms.Tv(djv.GetStatement().GetCriteria(), "Id");
         } else {
-          throw gVX.K("500", "Column {0} is required", "Id");
+          throw GraphResources.K("500", "Column {0} is required", "Id");
         }
       }
 
@@ -305,7 +305,7 @@ namespace ceo190K {
       noCurrentUser = gIK.r(connection);
 
       if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
-        throw gVX.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
+        throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
       }
 
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
@@ -353,13 +353,13 @@ namespace ceo190K {
     }
 
   }
-  internal class gVP : EvdeFen.Sql.ProxyIDataAccess {
+  internal class DependencyFilterDataAccess : EvdeFen.Sql.ProxyIDataAccess {
     protected internal Nb i = null;
     protected internal INq<string, ggX> dke = new INq<string, ggX>();
 
     public bool j = false;
 
-    public gVP(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
+    public DependencyFilterDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
       : base(connection, dataAccess) {
       i = (Nb)connection;
     }
@@ -396,11 +396,11 @@ namespace ceo190K {
         Y(criteria, alias);
       }
 
-      INb<gVP.eU> theTable = ay(tableName);
+      INb<DependencyFilterDataAccess.eU> theTable = ay(tableName);
       if (theTable != null && theTable.f() > 0) {
         bool theResult = false;
 
-        using (ItE<gVP.eU> current = theTable.C()) {
+        using (ItE<DependencyFilterDataAccess.eU> current = theTable.C()) {
           while (current.MoveNext()) {
             if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
@@ -411,7 +411,7 @@ namespace ceo190K {
 
 
         if (theResult == false) {
-          gVP.eU qm = theTable.FP(0);
+          DependencyFilterDataAccess.eU qm = theTable.FP(0);
 
           ItP sb = new ItP();
           if (AL.fM(qm.x)) {
@@ -496,8 +496,8 @@ namespace ceo190K {
       }
       return theResult;
     }
-    public virtual INb<gVP.eU> ay(string tableName) {
-      INb<gVP.eU> result = null;
+    public virtual INb<DependencyFilterDataAccess.eU> ay(string tableName) {
+      INb<DependencyFilterDataAccess.eU> result = null;
       return result;
     }
 
@@ -520,12 +520,12 @@ namespace ceo190K {
       }
     }
   }
-  internal class gVC : gVP {
+  internal class GraphDependencyFilterDataAccess : DependencyFilterDataAccess {
     private EvdeFen.Sql.SqlQueryStatement statement;
     private EvdeFen.Sql.IDataConnection connection = null;
     private bool dependencyAdded = false;
 
-    public gVC(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
+    public GraphDependencyFilterDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
       : base(connection, dataAccess) {
       this.j = true;
       this.connection = connection;
@@ -536,14 +536,14 @@ namespace ceo190K {
       EvdeFen.Sql.IResultSet result = base.ExecuteQuery(query, parameters, maxRows);
       return result;
     }
-    public override INb<gVP.eU> ay(string tableName) {
-      INb<gVP.eU> result = new INb<gVP.eU>();
+    public override INb<DependencyFilterDataAccess.eU> ay(string tableName) {
+      INb<DependencyFilterDataAccess.eU> result = new INb<DependencyFilterDataAccess.eU>();
 
       if (this.statement != null) {
         EvdeFen.Sql.ColumnInfo columnInfo = gIF.E(connection, statement.GetTableName());
 
         if (RequiresDependency(columnInfo, statement)) {
-          gVP.eU qm = new gVP.eU(columnInfo.GetColumnName(),
+          DependencyFilterDataAccess.eU qm = new DependencyFilterDataAccess.eU(columnInfo.GetColumnName(),
                       AL.mt(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
           Q(qm);
           result.Add(qm);
@@ -572,7 +572,7 @@ namespace ceo190K {
       bool result = column != null && c1 && (c2 || c3) && gv;
       return result;
     }
-    public void Q(gVP.eU reference) {
+    public void Q(DependencyFilterDataAccess.eU reference) {
       string[] theArray = {"UserId", "GroupId"};
 
       for (int index = 0; index < theArray.Length; index++) {
@@ -591,11 +591,11 @@ namespace ceo190K {
     private static string[] directTables = new string[] {"Events", "EventAttachments", "MessageAttachments"};
   }
 
-  internal class gVX : IP {
+  internal class GraphResources : IP {
 
     private INq<string, string> translations = null;
 
-    protected internal gVX() {
+    protected internal GraphResources() {
       translations = new INq<string, string>();
       translations.tk("Column {0} is required", "");
       translations.tk("Operator {0} not supported", "");
@@ -616,7 +616,7 @@ namespace ceo190K {
       bA result = AV.B(dkf, code, message, args);
       return result;
     }
-    public static gVX dkf = new gVX();
+    public static GraphResources dkf = new GraphResources();
   }
 
   internal class GraphCapabilityEvaluator : QueryCapabilityEvaluator {
@@ -808,7 +808,7 @@ namespace ceo190K {
       string comment = w.nX("Comment");
 
       if (AL.fM(eventId)) {
-        throw gVX.K("500", "Column {0} is required", "EventId");
+        throw GraphResources.K("500", "Column {0} is required", "EventId");
       }
 
       if (AL.tS(responseType, "Accept")) {
@@ -816,7 +816,7 @@ namespace ceo190K {
       } else if (AL.tS(responseType, "Decline")) {
         responseType = "decline";
       } else {
-        throw gVX.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);
+        throw GraphResources.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);
       }
       string json = "{\"sendResponse\":" + (sendResponse ? "true" : "false");
       json += AL.fM(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
