@@ -424,7 +424,7 @@ namespace ceo190K {
         }
     }
 
-    internal class ggX {
+    internal class ColumnCondition {
         private string columnName;
         private string value;
         private SqlTable table;
@@ -463,20 +463,20 @@ namespace ceo190K {
     /// Works in two modes. With a map, it collects column conditions and leaves the tree unchanged.
     /// With a column, values and count, it rewrites an IN condition on that column.
     /// </summary>
-    internal sealed class ggH : SqlModifier {
+    internal sealed class ColumnConditionModifier : SqlModifier {
         private string column;
 
         private string values;
 
         private int valueCount;
 
-        private INq<string, ggX> conditions;
+        private INq<string, ColumnCondition> conditions;
         
-        public ggH(INq<string, ggX> collected) {
+        public ColumnConditionModifier(INq<string, ColumnCondition> collected) {
             conditions = collected;
         }
 
-        public ggH(string columnName, string columnValues, int count) {
+        public ColumnConditionModifier(string columnName, string columnValues, int count) {
             column = columnName;
             values = columnValues;
             valueCount = count;
@@ -510,7 +510,7 @@ namespace ceo190K {
 
                 if (conditions != null) {
                     if (columnName != null) {
-                        var condition = new ggX();
+                        var condition = new ColumnCondition();
                         condition.x(columnName);
                         condition.j(value);
                         condition.S(@operator);

@@ -355,7 +355,7 @@ namespace ceo190K {
   }
   internal class DependencyFilterDataAccess : EvdeFen.Sql.ProxyIDataAccess {
     protected internal Nb i = null;
-    protected internal INq<string, ggX> dke = new INq<string, ggX>();
+    protected internal INq<string, ColumnCondition> dke = new INq<string, ColumnCondition>();
 
     public bool j = false;
 
@@ -387,7 +387,7 @@ namespace ceo190K {
         }
       }
 
-      dke = new INq<string, ggX>();
+      dke = new INq<string, ColumnCondition>();
     }
     public virtual void B(EvdeFen.Sql.SQLQuery query, string tableName, string alias) {
       EvdeFen.Sql.SqlExpression criteria = query.GetQuery().GetSelect().GetCriteria();
@@ -469,7 +469,7 @@ namespace ceo190K {
             }
 
             if (column != null && value != null) {
-              ggX filter = new ggX();
+              ColumnCondition filter = new ColumnCondition();
               filter.x(column.GetColumnName());
               filter.j(value.Evaluate().GetValueAsString(null));
               filter.H(column.GetTable());
@@ -486,7 +486,7 @@ namespace ceo190K {
       return result;
     }
     private bool IsFilteredFor(string alias, string columnName) {
-      ggX theColumn = dke.E(AL.tN(columnName, "").ToLower());
+      ColumnCondition theColumn = dke.E(AL.tN(columnName, "").ToLower());
       bool theResult;
 
       if (theColumn == null) {
@@ -661,8 +661,8 @@ namespace ceo190K {
 
     protected internal INq<string, string[]> m =
       new INq<string, string[]>();
-    protected internal INq<string, ggX> O =
-      new INq<string, ggX>();
+    protected internal INq<string, ColumnCondition> O =
+      new INq<string, ColumnCondition>();
     protected internal int K = -1;
     protected internal string i;
     public abstract void gk();
@@ -725,7 +725,7 @@ namespace ceo190K {
                   string theValue = current.Current;
 
                   try {
-                    ggH n = new ggH(theCol, theValue, K);
+                    ColumnConditionModifier n = new ColumnConditionModifier(theCol, theValue, K);
 
                     //create a copy of the initial query and modify it based on that value
                     EvdeFen.Sql.SqlParser sqlp = (EvdeFen.Sql.SqlParser)theQuery.Clone();
@@ -750,7 +750,7 @@ namespace ceo190K {
       return result;
     }
     private void ApplyFilters(EvdeFen.Sql.SqlParser parser) {
-      ggH goi = new ggH(O);
+      ColumnConditionModifier goi = new ColumnConditionModifier(O);
       try {
         goi.Modify(parser);
       } catch (System.Exception ey) {
