@@ -4,12 +4,12 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The events of the JSON reader (q): s starts a member (its name; "" for an array item; "{" and
+	/// The events of the JSON reader (JsonEventReader): s starts a member (its name; "" for an array item; "{" and
 	/// "[" for an object or array when they are reported), M gives a value's text as it stands in the
 	/// document (strings without their quotes, still escaped), g ends what s started ("}" and "]").
 	/// The document itself is the member "json".
 	/// </summary>
-	internal interface Ib {
+	internal interface IJsonReaderEvents {
 		void s(string name);
 		void M(string text);
 		void g(string name);
@@ -19,14 +19,14 @@ namespace ceo190K {
 	/// A JSON reader that takes its text in chunks (j) and reports it to its handler (V) as far as
 	/// it is complete (h); M(false) leaves out the "{" and "[" events; G starts over.
 	/// </summary>
-	internal class q {
+	internal class JsonEventReader {
 		private sealed class Frame {
 			public bool isObject;
 			public string key;
 			public bool expectKey = true;
 		}
 
-		private Ib handler;
+		private IJsonReaderEvents handler;
 		private bool brackets = true;
 		private readonly StringBuilder pending = new StringBuilder();
 		private readonly List<Frame> frames = new List<Frame>();
@@ -34,7 +34,7 @@ namespace ceo190K {
 		/// <summary>Whether the value M gave last was a string.</summary>
 		internal bool quoted = false;
 
-		public void V(Ib target) { handler = target; }
+		public void V(IJsonReaderEvents target) { handler = target; }
 		public void M(bool reportBrackets) { brackets = reportBrackets; }
 		/// <summary>A "Name=Value" setting (Charset, CacheContent): the text comes decoded, so they change nothing here.</summary>
 		public void H(string setting) { }

@@ -211,7 +211,7 @@ namespace ceo190K {
 				} catch (ArgumentException) {
 				}
 			} else {
-				bEb xml = new bEb();
+				XmlEventReader xml = new XmlEventReader();
 				xml.JG(content);
 				foreach (string path in new string[] { "/error/message", "/error/innererror/message", "/entry/content/properties/error/message", "/entry/content/properties/error/innererror/message", "/feed/error/message", "/feed/error/innererror/message", "/error/code", "/error/innererror/code", "/error/error_code" }) {
 					if (xml.JQ(path)) {

@@ -25,10 +25,10 @@ namespace ceo190K {
 	/// chunks (N, J); x publishes the rows to the context (or to the owner set with B), positional:
 	/// the column names (aik) and each row's values (ail).
 	/// </summary>
-	internal class VK : Ib {
+	internal class VK : IJsonReaderEvents {
 		public static int aks = 1;
 		protected internal IKd settings;
-		protected internal readonly q parser = new q();
+		protected internal readonly JsonEventReader parser = new JsonEventReader();
 		protected internal ItP aio = new ItP();
 		protected internal ItP u = new ItP();
 		protected internal IOj aik = new IOj();

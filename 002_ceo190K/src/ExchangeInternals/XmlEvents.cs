@@ -5,10 +5,10 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The events of the XML reader (bEb): U starts an element (namespace, prefix, qualified name,
+	/// The events of the XML reader (XmlEventReader): U starts an element (namespace, prefix, qualified name,
 	/// whether it is empty), i ends it, M gives a text run (entities decoded).
 	/// </summary>
-	internal interface gV {
+	internal interface IXmlEventHandler {
 		void U(string uri, string prefix, string qualifiedName, bool isEmpty);
 		void i(string uri, string prefix, string qualifiedName, bool isEmpty);
 		void M(string text);
@@ -20,8 +20,8 @@ namespace ceo190K {
 	/// (name and value by place) and B (value by name). JG reads a whole document, JQ asks whether a
 	/// path (/a/b) is in it, D selects a path and j gives the selected element's text.
 	/// </summary>
-	internal class bEb {
-		private gV handler;
+	internal class XmlEventReader {
+		private IXmlEventHandler handler;
 		private readonly StringBuilder pending = new StringBuilder();
 		private readonly List<KeyValuePair<string, string>> attributes = new List<KeyValuePair<string, string>>();
 		private readonly List<string> open = new List<string>();
@@ -31,7 +31,7 @@ namespace ceo190K {
 		private string selected = "";
 		private string selectedPath = "";
 
-		public void L(gV target) { handler = target; }
+		public void L(IXmlEventHandler target) { handler = target; }
 		/// <summary>Whether to validate, whether to keep whitespace: the reader does neither.</summary>
 		public void Q(bool validate) { }
 		public void r(bool keepWhitespace) { }
@@ -71,7 +71,7 @@ namespace ceo190K {
 		public void JG(string text) {
 			Dictionary<string, string> texts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 			children = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
-			gV keep = handler;
+			IXmlEventHandler keep = handler;
 			Collector collector = new Collector(texts, children);
 			handler = collector;
 			W();
@@ -98,7 +98,7 @@ namespace ceo190K {
 			return document.TryGetValue(selectedPath + "/" + x(index), out text) ? text : "";
 		}
 
-		private sealed class Collector : gV {
+		private sealed class Collector : IXmlEventHandler {
 			private readonly Dictionary<string, string> texts;
 			private readonly Dictionary<string, List<string>> children;
 			private string path = "";

@@ -11,9 +11,9 @@ namespace ceo190K {
 	/// JSON reader does. The feed's link rel="next" is kept as the next page (o), the count of rows
 	/// as B.
 	/// </summary>
-	internal class gC : gV {
+	internal class gC : IXmlEventHandler {
 		protected internal IKd settings;
-		protected internal readonly bEb parser = new bEb();
+		protected internal readonly XmlEventReader parser = new XmlEventReader();
 		private IOj map = new IOj();
 		private readonly INb<string> repeats = new INb<string>();
 		private readonly INb<string> subRepeats = new INb<string>();

@@ -3,7 +3,7 @@ namespace ceo190K {
 	using System.Security;
 	using System.Windows.Forms;
 
-	internal class VO : VL, Ib {
+	internal class VO : VL, IJsonReaderEvents {
 
 		private const int NoValueMode = 5;
 
@@ -67,7 +67,7 @@ namespace ceo190K {
 
 		protected internal IKd amm;
 
-		protected internal q h;
+		protected internal JsonEventReader h;
 
 		protected internal VW amn = null;
 

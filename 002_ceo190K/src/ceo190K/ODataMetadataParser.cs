@@ -3,9 +3,9 @@ using System.Xml.XPath;
 using System;
 using ceo190K;
 namespace ceo190K {
-    internal class ODataMetadataParser : ODataService, Vzr, gV {
+    internal class ODataMetadataParser : ODataService, Vzr, IXmlEventHandler {
         private bool includeEntityTypes;
-        internal bEb B = null;
+        internal XmlEventReader B = null;
         private string currentPath = "";
         private string currentText = "";
         private IOH pendingComplexTypes = new IOH();
@@ -47,7 +47,7 @@ namespace ceo190K {
             metadata.K = url;
             getAnnotations = AL.tH(settings.nU("getannotations"), false);
             getFunctions = AL.tH(settings.nU("getfunctions"), false);
-            B = new bEb();
+            B = new XmlEventReader();
             B.L(this);
             B.Q(false);
             B.r(false);

@@ -815,7 +815,7 @@ namespace ceo190K {
     /// JSON reader used in navigation mode. It collects next-page links from the top level and from
     /// nested navigation collections.
     /// </summary>
-    internal class ODataJsonReader : Vm, Ib {
+    internal class ODataJsonReader : Vm, IJsonReaderEvents {
         private ItP nextPageBuilder = new ItP();
         public string NextLink = null;
         public int RowCount = 0;

@@ -767,7 +767,7 @@ namespace ceo190K {
                         IN contextRequest = new IN(request);
                         request.lM(originalUrl);
                         string contextInfo = new Ir().m(contextRequest);
-                        bEb xml = new bEb();
+                        XmlEventReader xml = new XmlEventReader();
                         xml.JG(contextInfo);
                         if(xml.JQ("/GetContextWebInformation/FormDigestValue")) {
                             xml.D("/GetContextWebInformation/FormDigestValue");

@@ -6,15 +6,15 @@ namespace ceo190K {
 	/// <summary>
 	/// The table Feed reader implementation
 	/// </summary>
-	internal class gEu : ODataService, Vzr, gV, Ib {
+	internal class gEu : ODataService, Vzr, IXmlEventHandler, IJsonReaderEvents {
 
 		/// <summary>
 		/// Receives xml parser events; te() routes chunks here only when the content type resolved
 		/// to "XML".
 		/// </summary>
-		private bEb xmlParser = null;
+		private XmlEventReader xmlParser = null;
 
-		private q jsonParser = null;
+		private JsonEventReader jsonParser = null;
 
 		private string currentPath = "";
 
@@ -52,12 +52,12 @@ namespace ceo190K {
 
 		public gEu(IKd reader) {
 			dfv = reader;
-			xmlParser = new bEb();
+			xmlParser = new XmlEventReader();
 			xmlParser.L(this);
 			xmlParser.Q(false);
 			xmlParser.r(false);
 			xmlParser.JL("CacheContent=false");
-			jsonParser = new q();
+			jsonParser = new JsonEventReader();
 			jsonParser.V(this);
 			jsonParser.M(false);
 			jsonParser.H("CacheContent=false");

@@ -21,7 +21,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private string TokenSecret;
 		private string JwtAssertion;
 		private t JSObj;
-		private bEb XMLObjHandler;
+		private XmlEventReader XMLObjHandler;
 		private string Scope;
 		private byte[] StrPrivateKey;
 		private string CertStore;
@@ -73,7 +73,7 @@ namespace System.Data.CData.OAuthUtilities {
 		//Constructors
 		public OAuthUtils(IKd aConnection) {
 			JSObj = new t();
-			XMLObjHandler = new bEb();
+			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
 				m_Config = aConnection.qJ();
 				AL.OW(aConnection.qa(), m_Config, false);
