@@ -25,7 +25,7 @@ namespace ceo190K {
 	/// chunks (N, J); x publishes the rows to the context (or to the owner set with B), positional:
 	/// the column names (aik) and each row's values (ail).
 	/// </summary>
-	internal class VK : IJsonReaderEvents {
+	internal class JsonRowReader : IJsonReaderEvents {
 		public static int aks = 1;
 		protected internal IKd settings;
 		protected internal readonly JsonEventReader parser = new JsonEventReader();
@@ -52,7 +52,7 @@ namespace ceo190K {
 		private readonly List<bool> captureFirst = new List<bool>();
 		private int depth = 0;
 
-		public VK(IKd settings) {
+		public JsonRowReader(IKd settings) {
 			this.settings = settings;
 			parser.V(this);
 		}
@@ -274,8 +274,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>The JSON row reader of the OData response reader.</summary>
-	internal class Vr : VK {
-		public Vr(IKd settings) : base(settings) { }
+	internal class ResponseJsonRowReader : JsonRowReader {
+		public ResponseJsonRowReader(IKd settings) : base(settings) { }
 	}
 
 	/// <summary>
@@ -283,7 +283,7 @@ namespace ceo190K {
 	/// map and repeat paths (and the nested repeat paths), j the collection columns, I and A take
 	/// text, A() publishes.
 	/// </summary>
-	internal class Vm : VK {
+	internal class Vm : JsonRowReader {
 		public static int ahk = 2;
 		public Vm(IKd settings) : base(settings) { }
 		/// <summary>The collection format (json or xml) of the values: the reader writes arrays as JSON.</summary>

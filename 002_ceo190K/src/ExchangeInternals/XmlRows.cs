@@ -11,7 +11,7 @@ namespace ceo190K {
 	/// JSON reader does. The feed's link rel="next" is kept as the next page (o), the count of rows
 	/// as B.
 	/// </summary>
-	internal class gC : IXmlEventHandler {
+	internal class XmlRowReader : IXmlEventHandler {
 		protected internal IKd settings;
 		protected internal readonly XmlEventReader parser = new XmlEventReader();
 		private IOj map = new IOj();
@@ -29,7 +29,7 @@ namespace ceo190K {
 		public string o = "";
 		public int B = 0;
 
-		public gC(IKd settings) {
+		public XmlRowReader(IKd settings) {
 			this.settings = settings;
 			parser.L(this);
 		}
@@ -57,7 +57,7 @@ namespace ceo190K {
 		/// <summary>Publishes the rows read.</summary>
 		public void ev() {
 			B = rows.u();
-			VK.Publish(rows, documentValues ? outside : null, aik, settings, owner);
+			JsonRowReader.Publish(rows, documentValues ? outside : null, aik, settings, owner);
 			rows.Clear();
 		}
 
@@ -130,13 +130,13 @@ namespace ceo190K {
 		}
 
 		private void Set(IOH values, string column, string value) {
-			VK.Set(aik, values, column, value);
+			JsonRowReader.Set(aik, values, column, value);
 		}
 	}
 
 	/// <summary>The XML row reader under the names of the OData response reader.</summary>
-	internal class gEN : gC {
-		public gEN(IKd settings) : base(settings) { }
+	internal class ResponseXmlRowReader : XmlRowReader {
+		public ResponseXmlRowReader(IKd settings) : base(settings) { }
 		/// <summary>The collection format of the values and the charset: the reader keeps element text as it is.</summary>
 		public void T(string format) { }
 		public void W(string charset) { }

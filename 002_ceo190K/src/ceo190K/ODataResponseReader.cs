@@ -165,8 +165,8 @@ namespace ceo190K {
         private string navigationType = "Collection";
         private bool captureHeaders = false;
         private ODataJsonReader pagingReader = null;
-        private Vr jsonReader = null;
-        private gEN xmlReader = null;
+        private ResponseJsonRowReader jsonReader = null;
+        private ResponseXmlRowReader xmlReader = null;
         private IN connection = null;
         /// <summary>
         /// Settings are read in this order because ConfigureJson and ConfigureXml use format,
@@ -545,9 +545,9 @@ namespace ceo190K {
                 this.pagingReader.m(false);
                 this.pagingReader.Q(map, repeatPaths, true);
             } else {
-                this.jsonReader = new Vr(settings);
-                this.jsonReader.f(VK.aks);
-                ((VK)this.jsonReader).B(this);
+                this.jsonReader = new ResponseJsonRowReader(settings);
+                this.jsonReader.f(JsonRowReader.aks);
+                ((JsonRowReader)this.jsonReader).B(this);
                 this.jsonReader.Y('_');
                 // Custom repeat paths, when given, replace all the standard entity-set and
                 // singleton paths.
@@ -617,7 +617,7 @@ namespace ceo190K {
         /// navigation choice.
         /// </summary>
         private void ConfigureXml(IKd settings) {
-            this.xmlReader = new gEN(settings);
+            this.xmlReader = new ResponseXmlRowReader(settings);
             this.xmlReader.T(!AL.fM(CollectionFormat) ? CollectionFormat : "xml");
             this.xmlReader.A(true);
             this.xmlReader.K(false);

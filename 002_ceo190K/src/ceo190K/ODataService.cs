@@ -559,7 +559,7 @@ namespace ceo190K {
                     IOj columns = new IOj();
 
                     if(contentType.Contains("json")) {
-                        VK jsonReader = new VK(dfv);
+                        JsonRowReader jsonReader = new JsonRowReader(dfv);
                         repeatPaths.Add("/json");
                         repeatPaths.Add("/json/value");
                         columns.j("/json/url","uri");
@@ -574,7 +574,7 @@ namespace ceo190K {
                         jsonReader.N(response.F);
                         jsonReader.x();
                     }else if(contentType.Contains("xml")) {
-                        gC xmlReader = new gC(dfv);
+                        XmlRowReader xmlReader = new XmlRowReader(dfv);
                         repeatPaths.Add("/uri");
                         repeatPaths.Add("/links/uri");
                         repeatPaths.Add("/feed/ref");
