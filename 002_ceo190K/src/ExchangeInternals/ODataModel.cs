@@ -25,7 +25,7 @@ namespace ceo190K {
 	/// in the key (D), required (a), a collection (P), its enum members (E), its complex or enum
 	/// type (t) and the navigation that refers to it (d). As a comparer it orders by name.
 	/// </summary>
-	internal class gEm : IComparer {
+	internal class EdmProperty : IComparer {
 		public string u = "";
 		public string e = "";
 		public bool T = true;
@@ -36,12 +36,12 @@ namespace ceo190K {
 		public bool D = false;
 		public bool a = false;
 		public bool P = false;
-		public IOY<VzN> E = null;
-		public VzC t = null;
-		public VzO d = null;
+		public IOY<EdmAnnotation> E = null;
+		public EdmComplexType t = null;
+		public EdmNavigationProperty d = null;
 
 		public int Compare(object first, object second) {
-			return String.Compare(((gEm)first).u, ((gEm)second).u, StringComparison.OrdinalIgnoreCase);
+			return String.Compare(((EdmProperty)first).u, ((EdmProperty)second).u, StringComparison.OrdinalIgnoreCase);
 		}
 	}
 
@@ -50,17 +50,17 @@ namespace ceo190K {
 	/// (C, M), their names (J, u), the property and the property it refers to (p, F), and the
 	/// association it belongs to (Q).
 	/// </summary>
-	internal class gEP {
+	internal class EdmReferentialConstraint {
 		public string C = "";
 		public string M = "";
 		public string J = "";
 		public string u = "";
 		public string p = "";
 		public string F = "";
-		public Vzm Q = null;
+		public EdmAssociation Q = null;
 
-		public gEP() { }
-		public gEP(Vzm association) { Q = association; }
+		public EdmReferentialConstraint() { }
+		public EdmReferentialConstraint(EdmAssociation association) { Q = association; }
 	}
 
 	/// <summary>The message table of a layer: v gives a message in a language.</summary>
@@ -152,7 +152,7 @@ namespace ceo190K {
 	/// What a service's metadata says it supports: its OData version (n), $apply with aggregate (P),
 	/// filter (T) and groupby (b) transformations, and search (d).
 	/// </summary>
-	internal class gEX {
+	internal class ODataCapabilities {
 		public string n = null;
 		public bool P = false;
 		public bool T = false;

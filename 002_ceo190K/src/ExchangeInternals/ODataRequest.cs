@@ -300,7 +300,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The entity type of a name in a schema (by namespace or alias).</summary>
-		public static VzX Z(gEs schema, string name) {
+		public static EdmEntityType Z(EdmSchema schema, string name) {
 			if (schema.B.ContainsKey(name)) {
 				return schema.B.E(name);
 			}

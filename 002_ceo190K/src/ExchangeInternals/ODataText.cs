@@ -132,7 +132,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The return type of a function or action: its entity set (m), entity set path (g) and type (l).</summary>
-	internal class gEC {
+	internal class EdmReturnType {
 		public string m = "";
 		public string g = "";
 		public string l = "";

@@ -85,7 +85,7 @@ namespace ceo190K {
 
             dcy.qX().nv(true);
 
-            Vzq metadata = reader.m();
+            EdmModel metadata = reader.m();
 
             // With neither an entity type nor a table name, every entity set is listed. Navigation
             // tables skip the two single-table cases.
@@ -133,13 +133,13 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual void AddAllTables(Vzq metadata, IKd connection) {
+        protected internal virtual void AddAllTables(EdmModel metadata, IKd connection) {
             if (metadata == null) {
                 return;
             }
 
-            foreach (gEs root in metadata.U) {
-                foreach (VzH link in root.O) {
+            foreach (EdmSchema root in metadata.U) {
+                foreach (EdmEntitySet link in root.O) {
                     if (dda) {
                         AddIdPseudoColumn(link.b.M, link.K, link.b.G);
                     }
@@ -156,13 +156,13 @@ namespace ceo190K {
             }
         }
 
-        private void AddEntityTypeTable(Vzq metadata, IKd connection, string entityType, string table, VzH link) {
+        private void AddEntityTypeTable(EdmModel metadata, IKd connection, string entityType, string table, EdmEntitySet link) {
             if (metadata == null) {
                 return;
             }
 
-            foreach (gEs root in metadata.U) {
-                VzX entity = null;
+            foreach (EdmSchema root in metadata.U) {
+                EdmEntityType entity = null;
                 if (root.B.ContainsKey(entityType)) {
                     entity = root.B.E(entityType);
                 } else if (root.B.ContainsKey(root.I + "." + entityType)) {
@@ -184,14 +184,14 @@ namespace ceo190K {
             }
         }
 
-        private void AddNamedTable(Vzq metadata, IKd connection, string table) {
+        private void AddNamedTable(EdmModel metadata, IKd connection, string table) {
             if (metadata == null) {
                 return;
             }
 
-            foreach (gEs root in metadata.U) {
-                VzH link = null;
-                foreach (VzH candidate in root.O) {
+            foreach (EdmSchema root in metadata.U) {
+                EdmEntitySet link = null;
+                foreach (EdmEntitySet candidate in root.O) {
                     if (AL.tS(candidate.K, table)) {
                         link = candidate;
                         break;
@@ -217,10 +217,10 @@ namespace ceo190K {
         /// The base-type chain is walked first, so inherited properties are listed before the
         /// entity's own properties. Only the first schema that resolves the base type is used.
         /// </summary>
-        protected internal virtual void AddEntityColumns(Vzq metadata, IKd connection, string table, VzX entity, gEs root, VzH link, string entityType) {
+        protected internal virtual void AddEntityColumns(EdmModel metadata, IKd connection, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
             if (!AL.fM(entity.k)) {
-                foreach (gEs candidate in metadata.U) {
-                    VzX baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
+                foreach (EdmSchema candidate in metadata.U) {
+                    EdmEntityType baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
                     if (baseEntity != null) {
                         AddEntityColumns(metadata, connection, table, baseEntity, root, link, entityType);
                         break;
@@ -231,17 +231,17 @@ namespace ceo190K {
             AddTableColumns(metadata, table, entity, root, link, entityType);
         }
 
-        protected internal virtual void AddTableColumns(Vzq metadata, string table, VzX entity, gEs root, VzH link, string entityType) {
+        protected internal virtual void AddTableColumns(EdmModel metadata, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
             INb<ODataColumn> columns = new INb<ODataColumn>();
 
-            foreach (gEm property in entity.K) {
+            foreach (EdmProperty property in entity.K) {
                 // Top-level properties start with an empty prefix and a fresh visited map.
                 y(columns, metadata, table, entity, property, "", "", true, this.ResolveTableName(ODataRequestBuilder.bL(table)), new INq<string, bool>(), entityType);
             }
 
             // Linked columns for navigation properties follow all property columns.
             if (this.includeLinkedColumns) {
-                foreach (VzO navProperty in entity.U) {
+                foreach (EdmNavigationProperty navProperty in entity.U) {
                     this.A(columns, metadata, navProperty, table, entity, link);
                 }
             }
@@ -261,11 +261,11 @@ namespace ceo190K {
             this.AddPseudoColumns(StripNamespace(entityType), root.I, table);
         }
 
-        protected internal virtual void AddNavigationViews(Vzq metadata, IKd connection) {
+        protected internal virtual void AddNavigationViews(EdmModel metadata, IKd connection) {
             bool useSimpleNames = ddd.eP("UseSimpleNames", false);
-            foreach (gEs root in metadata.U) {
-                foreach (VzH link in root.O) {
-                    foreach (VzO navProperty in link.b.U) {
+            foreach (EdmSchema root in metadata.U) {
+                foreach (EdmEntitySet link in root.O) {
+                    foreach (EdmNavigationProperty navProperty in link.b.U) {
                         // A view name is the resolved parent table, an underscore and the
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
@@ -273,13 +273,13 @@ namespace ceo190K {
                         INb<ODataColumn> columns = new INb<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
-                        VzX target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
+                        EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
                         if (target == null) {
                             continue;
                         }
                         this.AddBaseTypeColumns(columns, metadata, link.K, target, null, "", "", true, viewName, new INq<string, bool>(), target.M);
 
-                        foreach (gEm property in target.K) {
+                        foreach (EdmProperty property in target.K) {
                             y(columns, metadata, link.K, target, property, "", "", true, viewName, new INq<string, bool>(), target.M);
                         }
 
@@ -305,11 +305,11 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddParentKeyColumns(Vzq metadata, string parentTable, VzX target, string viewName, INb<ODataColumn> columns, VzX parentEntity) {
+        protected internal void AddParentKeyColumns(EdmModel metadata, string parentTable, EdmEntityType target, string viewName, INb<ODataColumn> columns, EdmEntityType parentEntity) {
             // Parent base types are resolved first, by direct key lookup in each schema, so
             // inherited keys are included.
             if (!AL.fM(parentEntity.k)) {
-                foreach (gEs root in metadata.U) {
+                foreach (EdmSchema root in metadata.U) {
                     if (root.B.ContainsKey(parentEntity.k)) {
                         AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.E(parentEntity.k));
                         break;
@@ -317,7 +317,7 @@ namespace ceo190K {
                 }
             }
 
-            foreach (gEm property in parentEntity.K) {
+            foreach (EdmProperty property in parentEntity.K) {
                 // Parent keys are added to the view as key columns that reference the parent
                 // table. Non-key parent properties are added only when expand is supported.
                 ODataColumn column = CreateColumn(metadata, parentTable, target, property, "", "", viewName, target.M);
@@ -352,14 +352,14 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddBaseTypeColumns(INb<ODataColumn> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+        protected internal void AddBaseTypeColumns(INb<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
             if (!AL.fM(entity.k)) {
-                foreach (gEs root in metadata.U) {
-                    VzX baseEntity = ODataRequestBuilder.Z(root, entity.k);
+                foreach (EdmSchema root in metadata.U) {
+                    EdmEntityType baseEntity = ODataRequestBuilder.Z(root, entity.k);
                     if (baseEntity != null) {
                         this.AddBaseTypeColumns(columns, metadata, table, baseEntity, null, "", "", expandComplex, columnTable, visited, entityType);
 
-                        foreach (gEm baseProperty in baseEntity.K) {
+                        foreach (EdmProperty baseProperty in baseEntity.K) {
                             y(columns, metadata, table, baseEntity, baseProperty, "", "", expandComplex, columnTable, visited, entityType);
                         }
 
@@ -369,8 +369,8 @@ namespace ceo190K {
             }
         }
 
-        public void y(INb<ODataColumn> columns, Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
-            if (property.t != null && !property.P && !(property.t is VzY)) {
+        public void y(INb<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+            if (property.t != null && !property.P && !(property.t is EdmEnumType)) {
                 string complexTypeName = property.t.i + "." + property.t.k;
                 // The visited map stops endless recursion when a complex type contains itself.
                 // Each top-level property gets its own map, so the same complex type still expands
@@ -378,7 +378,7 @@ namespace ceo190K {
                 if (expandComplex && !visited.ContainsKey(complexTypeName)) {
                     visited.tk(complexTypeName, true);
 
-                    foreach (gEm child in property.t.R) {
+                    foreach (EdmProperty child in property.t.R) {
                         // Each nesting level adds "name." to the prefix and "type|" to the type
                         // path. Two levels give a prefix like A.B. and a path like T1|T2|.
                         y(columns, metadata, table, entity, child, prefix + property.u + ".", typePath + property.e + "|", expandComplex, columnTable, visited, entityType);
@@ -403,7 +403,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual ODataColumn CreateColumn(Vzq metadata, string table, VzX entity, gEm property, string prefix, string typePath, string columnTable, string entityType) {
+        protected internal virtual ODataColumn CreateColumn(EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, string columnTable, string entityType) {
             ODataColumn column = new ODataColumn();
             column.f = prefix + property.u;
             // Dots in a complex prefix become underscores. Prefix "Address." plus property "City"
@@ -418,7 +418,7 @@ namespace ceo190K {
             column.W = property.T;
             column.q = table;
             column.dgj = property.P;
-            if (property.t != null && (property.t is VzY)) {
+            if (property.t != null && (property.t is EdmEnumType)) {
                 // For an enum whose type name does not mention Edm., ".Edm.String" is appended so
                 // the internal type ends in a known Edm type.
                 column.h = typePath + property.e + (property.e.IndexOf("Edm.") == -1 ? ".Edm.String" : "");
@@ -436,29 +436,29 @@ namespace ceo190K {
             column.v = !AL.fM(entityType) ? StripNamespace(entityType) : StripNamespace(entity.M);
             column.j = entity.G;
             column.dgh = property.E;
-            if (property.t != null && (property.t is VzY)) {
+            if (property.t != null && (property.t is EdmEnumType)) {
                 column.S = true;
             }
 
             if (AL.fM(prefix)) {
                 for (int i = 0; i < entity.U.V(); i++) {
-                    VzO navProperty = entity.U.H(i);
+                    EdmNavigationProperty navProperty = entity.U.H(i);
                     if (navProperty.K == null) {
                         continue;
                     }
 
                     for (int j = 0; j < navProperty.K.V(); j++) {
-                        gEP constraint = navProperty.K.H(j);
+                        EdmReferentialConstraint constraint = navProperty.K.H(j);
                         string dependentName = constraint.u;
                         // This branch handles a referential constraint whose dependent property is
                         // this column. It skips the case where the constraint already points back
                         // at this same table and column. After the first matching constraint the
                         // loop over this navigation property's constraints ends.
                         if (!AL.fM(dependentName) && dependentName.Equals(column.f) && (!constraint.C.Equals(column.q) || !constraint.J.Equals(column.A))) {
-                            Vzm association = constraint.Q;
+                            EdmAssociation association = constraint.Q;
                             string targetSet = null;
                             string targetType = null;
-                            foreach (VzP end in association.a) {
+                            foreach (EdmAssociationEnd end in association.a) {
                                 if (end.y.Equals(constraint.C)) {
                                     targetType = end.E;
                                     break;
@@ -492,7 +492,7 @@ namespace ceo190K {
                         }
 
                         if (!AL.fM(constraint.p) && column.f.Equals(constraint.p)) {
-                            VzH target = this.FindNavigationTarget(metadata, navProperty, entity.G);
+                            EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, entity.G);
 
                             if (target != null) {
                                 column.dgg = "[" + target.K + "].[" + constraint.F + "]";
@@ -520,7 +520,7 @@ namespace ceo190K {
             return column;
         }
 
-        public void A(INb<ODataColumn> columns, Vzq metadata, VzO navProperty, string table, VzX entity, VzH link) {
+        public void A(INb<ODataColumn> columns, EdmModel metadata, EdmNavigationProperty navProperty, string table, EdmEntityType entity, EdmEntitySet link) {
             ODataColumn column = new ODataColumn();
             column.f = navProperty.P;
             column.I = this.ResolveTableName(ODataRequestBuilder.bL(table));
@@ -552,7 +552,7 @@ namespace ceo190K {
             // If there is still no exposed set, the set is looked up from the navigation type. If
             // found, it replaces any earlier value.
             if (AL.fM(column.P) || !isExposed) {
-                VzH target = this.FindNavigationTarget(metadata, navProperty, column.j);
+                EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, column.j);
                 if (target != null) {
                     column.P = target.K;
                     isExposed = true;
@@ -565,8 +565,8 @@ namespace ceo190K {
             columns.Add(column);
         }
 
-        private VzH FindNavigationTarget(Vzq metadata, VzO navProperty, string schemaNamespace) {
-            VzH target = null;
+        private EdmEntitySet FindNavigationTarget(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
+            EdmEntitySet target = null;
             if (!AL.fM(navProperty.R)) {
                 string typeName = navProperty.R;
                 if (navProperty.R.IndexOf('.') > 0) {
@@ -576,7 +576,7 @@ namespace ceo190K {
                     typeName = ItW.V(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
-                foreach (gEs root in metadata.U) {
+                foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.Y.ContainsKey(typeName)) {
                             target = root.Y.E(typeName);
@@ -598,8 +598,8 @@ namespace ceo190K {
             return target;
         }
 
-        private VzX FindNavigationEntity(Vzq metadata, VzO navProperty, string schemaNamespace) {
-            VzX entity = null;
+        private EdmEntityType FindNavigationEntity(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
+            EdmEntityType entity = null;
             if (!AL.fM(navProperty.R)) {
                 string typeName = navProperty.R;
                 // Uses the same last-dot split as FindNavigationTarget. The full name,
@@ -609,7 +609,7 @@ namespace ceo190K {
                     typeName = ItW.V(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
-                foreach (gEs root in metadata.U) {
+                foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.B.ContainsKey(navProperty.R)) {
                             entity = root.B.E(navProperty.R);

@@ -10,14 +10,14 @@ namespace ceo190K {
         private string currentText = "";
         private IOH pendingComplexTypes = new IOH();
         private System.Exception parseError = null;
-        private Vzm currentAssociation = null;
-        private VzX currentEntityType = null;
-        private VzC currentComplexType = null;
-        private gEs currentSchema = null;
-        private Vzq metadata = null;
+        private EdmAssociation currentAssociation = null;
+        private EdmEntityType currentEntityType = null;
+        private EdmComplexType currentComplexType = null;
+        private EdmSchema currentSchema = null;
+        private EdmModel metadata = null;
         private string serviceUrl = null;
         private string contentType = "XML";
-        private gEX capabilities = new gEX();
+        private ODataCapabilities capabilities = new ODataCapabilities();
         private bool inTransformations = false;
         private bool getAnnotations = false;
         private bool getFunctions = false;
@@ -43,7 +43,7 @@ namespace ceo190K {
                 }
             }
             serviceUrl = url;
-            metadata = new Vzq();
+            metadata = new EdmModel();
             metadata.K = url;
             getAnnotations = AL.tH(settings.nU("getannotations"), false);
             getFunctions = AL.tH(settings.nU("getfunctions"), false);
@@ -87,7 +87,7 @@ namespace ceo190K {
             }
         }
 
-        public override Vzq gX() {
+        public override EdmModel gX() {
             return metadata;
         }
 
@@ -156,21 +156,21 @@ namespace ceo190K {
             bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);
             if (includeEntityTypes) {
                 for (int index = 0; index < pendingComplexTypes.u(); index++) {
-                    gEA pending = (gEA)pendingComplexTypes.B(index);
-                    gEm pendingColumn = pending.j;
-                    foreach (gEs schema in metadata.U) {
+                    EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.B(index);
+                    EdmProperty pendingColumn = pending.j;
+                    foreach (EdmSchema schema in metadata.U) {
                         if (schema.i.ContainsKey(pending.R)) {
                             ApplyComplexType(schema.i.E(pending.R), pendingColumn, pending.g);
                         }
                     }
                 }
             }
-            foreach (gEs schema in metadata.U) {
-                schema.O.Sort(new VzH());
+            foreach (EdmSchema schema in metadata.U) {
+                schema.O.Sort(new EdmEntitySet());
                 IOF keys = schema.B.I();
                 while (keys.nM()) {
-                    VzX entityType = schema.B.E((string)keys.nd());
-                    foreach (gEm column in entityType.K) {
+                    EdmEntityType entityType = schema.B.E((string)keys.nd());
+                    foreach (EdmProperty column in entityType.K) {
                         if (entityType.h.Contains(column.u) || entityType.h.Contains(schema.I + "." + column.u)) {
                             column.D = true;
                         }
@@ -180,14 +180,14 @@ namespace ceo190K {
                 if (sortColumns) {
                     keys = schema.B.I();
                     while (keys.nM()) {
-                        VzX entityType = schema.B.E((string)keys.nd());
-                        entityType.K.Sort(new gEm());
-                        entityType.U.Sort(new VzO());
-                        foreach (VzO navigation in entityType.U) {
+                        EdmEntityType entityType = schema.B.E((string)keys.nd());
+                        entityType.K.Sort(new EdmProperty());
+                        entityType.U.Sort(new EdmNavigationProperty());
+                        foreach (EdmNavigationProperty navigation in entityType.U) {
                             if (AL.fM(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
                                 continue;
                             }
-                            foreach (gEs other in metadata.U) {
+                            foreach (EdmSchema other in metadata.U) {
                                 string qualifiedName = other.I + "." + navigation.B;
                                 string associationName = null;
                                 if (other.dhg.ContainsKey(qualifiedName)) {
@@ -197,7 +197,7 @@ namespace ceo190K {
                                 }
                                 if (associationName != null) {
                                     if (navigation.K == null) {
-                                        navigation.K = new IOY<gEP>();
+                                        navigation.K = new IOY<EdmReferentialConstraint>();
                                     }
                                     navigation.K.Add(other.dhg.E(associationName).Q);
                                     break;
@@ -206,12 +206,12 @@ namespace ceo190K {
                         }
                     }
                 }
-                foreach (VzH entitySet in schema.O) {
+                foreach (EdmEntitySet entitySet in schema.O) {
                     if (entitySet.b != null) {
                         continue;
                     }
-                    foreach (gEs other in metadata.U) {
-                        VzX entityType = null;
+                    foreach (EdmSchema other in metadata.U) {
+                        EdmEntityType entityType = null;
                         if (other.B.ContainsKey(other.I + "." + entitySet.H)) {
                             entityType = other.B.E(other.I + "." + entitySet.H);
                         } else if (other.B.ContainsKey(entitySet.H)) {
@@ -239,8 +239,8 @@ namespace ceo190K {
             }
         }
 
-        private void ResolveNavigationTypes(VzX entityType) {
-            foreach (VzO navigation in entityType.U) {
+        private void ResolveNavigationTypes(EdmEntityType entityType) {
+            foreach (EdmNavigationProperty navigation in entityType.U) {
                 if (dga >= 4d) {
                     string type = navigation.R;
                     if (type.StartsWith("Collection(")) {
@@ -248,16 +248,16 @@ namespace ceo190K {
                         navigation.C = true;
                     }
                 } else {
-                    foreach (gEs schema in metadata.U) {
+                    foreach (EdmSchema schema in metadata.U) {
                         if (navigation.B == null || !schema.dhg.ContainsKey(navigation.B)) {
                             continue;
                         }
-                        Vzm association = schema.dhg.E(navigation.B);
-                        foreach (VzP end in association.a) {
+                        EdmAssociation association = schema.dhg.E(navigation.B);
+                        foreach (EdmAssociationEnd end in association.a) {
                             if (!end.y.Equals(navigation.n)) {
                                 continue;
                             }
-                            foreach (gEs target in metadata.U) {
+                            foreach (EdmSchema target in metadata.U) {
                                 if (target.B.ContainsKey(end.E)) {
                                     navigation.R = target.B.E(end.E).M;
                                     navigation.Q = target.I;
@@ -351,13 +351,13 @@ namespace ceo190K {
                     }
                     D(8, "Set detected ODataVersion based on $metadata to: " + dga);
                 } else if (qualifiedName.Equals("Schema")) {
-                    gEs schema = new gEs();
+                    EdmSchema schema = new EdmSchema();
                     schema.I = B.B("Namespace");
                     schema.C = B.B("Alias");
                     currentSchema = schema;
                     metadata.U.Add(schema);
                 } else if (qualifiedName.Equals("EntityType")) {
-                    VzX entityType = new VzX();
+                    EdmEntityType entityType = new EdmEntityType();
                     entityType.T = AL.tH(B.B("Abstract"), false);
                     entityType.k = B.B("BaseType");
                     entityType.M = B.B("Name");
@@ -368,22 +368,22 @@ namespace ceo190K {
                     currentEntityType = entityType;
                     currentSchema.B.tk(currentSchema.I + "." + entityType.M, entityType);
                 } else if (qualifiedName.Equals("EntitySet")) {
-                    VzH entitySet = new VzH();
+                    EdmEntitySet entitySet = new EdmEntitySet();
                     entitySet.H = B.B("EntityType");
                     entitySet.K = B.B("Name");
                     currentSchema.O.Add(entitySet);
                     currentSchema.Y.tk(entitySet.H, entitySet);
                 } else if (qualifiedName.Equals("Singleton")) {
-                    VzH singleton = new VzH();
+                    EdmEntitySet singleton = new EdmEntitySet();
                     singleton.H = B.B("Type");
                     singleton.K = B.B("Name");
                     singleton.Q = true;
                     currentSchema.O.Add(singleton);
                 } else if (qualifiedName.Equals("NavigationPropertyBinding")) {
-                    VzH entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
+                    EdmEntitySet entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
                     entitySet.d.tk(B.B("Path"), B.B("Target"));
                 } else if (getFunctions && qualifiedName.Equals("Function") || qualifiedName.Equals("Action")) {
-                    VzL function = new VzL();
+                    EdmFunction function = new EdmFunction();
                     function.N = B.B("Name");
                     function.F = B.B("EntitySetPath");
                     function.W = qualifiedName.Equals("Action");
@@ -401,16 +401,16 @@ namespace ceo190K {
                         inTransformations = true;
                     }
                 } else if (getFunctions && (qualifiedName.Equals("FunctionImport") || qualifiedName.Equals("ActionImport"))) {
-                    VzL function = null;
+                    EdmFunction function = null;
                     string name = B.B("Name");
-                    foreach (VzL existing in currentSchema.K) {
+                    foreach (EdmFunction existing in currentSchema.K) {
                         if (existing.N.Equals(name) && !existing.l) {
                             function = existing;
                             break;
                         }
                     }
                     if (function == null) {
-                        function = new VzL();
+                        function = new EdmFunction();
                         function.N = B.B("Name");
                         currentSchema.K.Add(function);
                     }
@@ -438,16 +438,16 @@ namespace ceo190K {
                     }
                     function.Y = B.B("HttpMethod");
                 } else if (getFunctions && qualifiedName.Equals("ReturnType") && (currentPath.EndsWith("FunctionImport/ReturnType") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/ReturnType") || currentPath.EndsWith("Action/ReturnType"))) {
-                    gEC returnType = new gEC();
+                    EdmReturnType returnType = new EdmReturnType();
                     returnType.m = B.B("EntitySet");
                     returnType.g = B.B("EntitySetPath");
                     returnType.l = ResolveAlias(B.B("Type"));
-                    VzL function = currentSchema.K.W();
+                    EdmFunction function = currentSchema.K.W();
                     function.b = returnType.l;
                     function.p = returnType.m;
                     function.F = returnType.g;
                 } else if (getFunctions && (qualifiedName.Equals("Parameter") && currentPath.EndsWith("FunctionImport/Parameter") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/Parameter") || currentPath.EndsWith("Action/Parameter"))) {
-                    VzK parameter = new VzK();
+                    EdmFunctionParameter parameter = new EdmFunctionParameter();
                     parameter.K = B.B("Type");
                     string maxLength = B.B("MaxLength");
                     string nullable = B.B("Nullable");
@@ -471,16 +471,16 @@ namespace ceo190K {
                     }
                     parameter.r = B.B("Mode");
                     parameter.e = B.B("Name");
-                    VzL function = currentSchema.K.W();
+                    EdmFunction function = currentSchema.K.W();
                     function.K.Add(parameter);
                 } else if (qualifiedName.Equals("Association")) {
-                    Vzm association = new Vzm();
+                    EdmAssociation association = new EdmAssociation();
                     association.n = B.B("Name");
                     currentAssociation = association;
                     currentSchema.dhg.tk(currentSchema.I + "." + association.n, association);
                 } else if (currentPath.EndsWith("Association/End")) {
                     if (currentSchema.dhg.m() > 0) {
-                        VzP end = new VzP();
+                        EdmAssociationEnd end = new EdmAssociationEnd();
                         end.b = B.B("Multiplicity");
                         end.y = B.B("Role");
                         end.E = ResolveAlias(B.B("Type"));
@@ -498,7 +498,7 @@ namespace ceo190K {
                     if (qualifiedName.Equals("PropertyRef") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
                         currentEntityType.h.Add(currentSchema.I + "." + B.B("Name"));
                     } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
-                        gEm column = new gEm();
+                        EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = gEd.G(B.B("Type"));
                         column.T = AL.tH(B.B("Nullable"), true);
@@ -533,26 +533,26 @@ namespace ceo190K {
                             bool onProperty = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
                             bool onEntityType = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
                             if (onProperty || onEntityType) {
-                                VzN annotation = new VzN();
+                                EdmAnnotation annotation = new EdmAnnotation();
                                 for (int index = 0; index < B.S(); index++) {
                                     annotation.x.tk(B.K(index), B.m(index));
                                 }
                                 if (onProperty) {
-                                    gEm column = currentEntityType.K.W();
+                                    EdmProperty column = currentEntityType.K.W();
                                     if (column.E == null) {
-                                        column.E = new IOY<VzN>();
+                                        column.E = new IOY<EdmAnnotation>();
                                     }
                                     column.E.Add(annotation);
                                 } else if (onEntityType) {
                                     if (currentEntityType.l == null) {
-                                        currentEntityType.l = new IOY<VzN>();
+                                        currentEntityType.l = new IOY<EdmAnnotation>();
                                     }
                                     currentEntityType.l.Add(annotation);
                                 }
                             }
                         }
                     } else if (qualifiedName.Equals("NavigationProperty")) {
-                        VzO navigation = new VzO();
+                        EdmNavigationProperty navigation = new EdmNavigationProperty();
                         navigation.P = B.B("Name");
                         if (dga >= 4d) {
                             if (!AL.fM(B.B("containstarget"))) {
@@ -569,12 +569,12 @@ namespace ceo190K {
                         currentEntityType.U.Add(navigation);
                     } else if (qualifiedName.Equals("ReferentialConstraint")) {
                         if (dga >= 4d && currentEntityType.U.V() > 0) {
-                            VzO navigation = currentEntityType.U.W();
-                            gEP constraint = new gEP();
+                            EdmNavigationProperty navigation = currentEntityType.U.W();
+                            EdmReferentialConstraint constraint = new EdmReferentialConstraint();
                             constraint.p = B.B("Property");
                             constraint.F = B.B("ReferencedProperty");
                             if (navigation.K == null) {
-                                navigation.K = new IOY<gEP>();
+                                navigation.K = new IOY<EdmReferentialConstraint>();
                             }
                             navigation.K.Add(constraint);
                             if (currentEntityType.E.ContainsKey(constraint.p)) {
@@ -582,14 +582,14 @@ namespace ceo190K {
                             }
                         }
                     } else if (qualifiedName.Equals("ComplexType")) {
-                        VzC complexType = new VzC();
+                        EdmComplexType complexType = new EdmComplexType();
                         complexType.k = B.B("Name");
                         complexType.b = B.B("BaseType");
                         complexType.i = currentSchema.I;
                         currentComplexType = complexType;
                         currentSchema.i.tk(complexType.i + "." + complexType.k, currentComplexType);
                     } else if (qualifiedName.Equals("EnumType")) {
-                        VzY enumType = new VzY();
+                        EdmEnumType enumType = new EdmEnumType();
                         enumType.k = B.B("Name");
                         string isFlags = B.B("IsFlags");
                         string underlyingType = B.B("UnderlyingType");
@@ -603,7 +603,7 @@ namespace ceo190K {
                         currentComplexType = enumType;
                         currentSchema.i.tk(enumType.i + "." + enumType.k, currentComplexType);
                     } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/complextype/property")) {
-                        gEm column = new gEm();
+                        EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = B.B("Type");
                         column.T = AL.tH(B.B("Nullable"), true);
@@ -622,21 +622,21 @@ namespace ceo190K {
             try {
                 qualifiedName = StripPrefix(qualifiedName);
                 if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
-                    VzN annotation = currentEntityType.K.W().E.W();
+                    EdmAnnotation annotation = currentEntityType.K.W().E.W();
                     if (annotation.K == null) {
                         annotation.K = new IOY<string>();
                     }
                     annotation.K.Add(currentText);
                 } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
                     if (AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
-                        gEm column = currentEntityType.K.W();
+                        EdmProperty column = currentEntityType.K.W();
                         if (column.E == null) {
-                            column.E = new IOY<VzN>();
+                            column.E = new IOY<EdmAnnotation>();
                         }
                         column.E.W().x.tk("String", currentText);
                     } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
                         if (currentEntityType.l == null) {
-                            currentEntityType.l = new IOY<VzN>();
+                            currentEntityType.l = new IOY<EdmAnnotation>();
                         }
                         currentEntityType.l.W().x.tk("String", currentText);
                     }
@@ -662,17 +662,17 @@ namespace ceo190K {
             }
         }
 
-        private void ResolveComplexType(gEm column, string type) {
+        private void ResolveComplexType(EdmProperty column, string type) {
             if (column.e.StartsWith("Edm.")) {
                 return;
             }
             if (currentSchema.i.ContainsKey(column.e)) {
                 ApplyComplexType(currentSchema.i.E(column.e), column, currentEntityType);
-                if (column.t is VzY) {
+                if (column.t is EdmEnumType) {
                     column.e += ".Edm.String";
                 }
             } else {
-                gEA pending = new gEA();
+                EdmPendingComplexType pending = new EdmPendingComplexType();
                 pending.g = currentEntityType;
                 pending.j = column;
                 pending.R = ResolveAlias(column.e);
@@ -680,13 +680,13 @@ namespace ceo190K {
             }
         }
 
-        private void ApplyComplexType(VzC complexType, gEm column, VzX entityType) {
+        private void ApplyComplexType(EdmComplexType complexType, EdmProperty column, EdmEntityType entityType) {
             column.t = complexType;
             if (AL.fM(complexType.b)) {
                 return;
             }
-            VzC baseType = null;
-            foreach (gEs schema in metadata.U) {
+            EdmComplexType baseType = null;
+            foreach (EdmSchema schema in metadata.U) {
                 if (schema.i.ContainsKey(complexType.b)) {
                     baseType = schema.i.E(complexType.b);
                     break;
@@ -709,7 +709,7 @@ namespace ceo190K {
         }
 
         private static IOY<string> propertyAttributes = new IOY<string>();
-        private static INq<string, gEX> capabilityCache = new INq<string, gEX>();
+        private static INq<string, ODataCapabilities> capabilityCache = new INq<string, ODataCapabilities>();
     }
 
 }

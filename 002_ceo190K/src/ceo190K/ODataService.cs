@@ -27,7 +27,7 @@ namespace ceo190K {
                 protected internal double dga = -1;
                 protected internal AI dgb = new AI();
                 protected internal bool dgc = false;
-                private Vzq metadata = null;
+                private EdmModel metadata = null;
                 private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
                 public ODataService() {
                 }
@@ -132,8 +132,8 @@ namespace ceo190K {
                         dfv.qP();
                     }
                 }
-                public virtual Vzq gX() {
-                    Vzq result = metadata;
+                public virtual EdmModel gX() {
+                    EdmModel result = metadata;
                     return result;
                 }
                 public virtual void x() {

@@ -6,8 +6,8 @@ namespace ceo190K {
 			this.H(context);
 			this.C.L(true);
 		}
-		public Vzq m() {
-			Vzq result = this.C != null ? this.C.gX() : null;
+		public EdmModel m() {
+			EdmModel result = this.C != null ? this.C.gX() : null;
 			return result;
 		}
 		public string c() {

@@ -99,26 +99,26 @@ namespace ceo190K {
   }
 }
 namespace ceo190K {
-  internal class VzN {
+  internal class EdmAnnotation {
     public INq<String, String> x = new INq<String, String>();
     public IOY<String> K = null;
   }
 }
 
 namespace ceo190K {
-  internal class Vzm {
+  internal class EdmAssociation {
     public String n = "";
-    public IOY<VzP> a= new IOY<VzP>(2);
-    public gEP Q = null;
+    public IOY<EdmAssociationEnd> a= new IOY<EdmAssociationEnd>(2);
+    public EdmReferentialConstraint Q = null;
 
-    public Vzm() {
-      Q = new gEP(this);
+    public EdmAssociation() {
+      Q = new EdmReferentialConstraint(this);
     }
   }
 }
 
 namespace ceo190K {
-  internal class VzP {
+  internal class EdmAssociationEnd {
     public String E = "";
     public String b = "";
     public String y = "";
@@ -126,41 +126,41 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzC {
+  internal class EdmComplexType {
     public String k = "";
     public String i = "";
     public String b = "";
-    public IOY<gEm> R = new IOY<gEm>();
+    public IOY<EdmProperty> R = new IOY<EdmProperty>();
   }
 }
 
 namespace ceo190K {
-  internal class VzX {
+  internal class EdmEntityType {
     public bool T = false;
     public String M = "";
     public String G = "";
     public String k = "";
-    public IOY<VzN> l = null;
+    public IOY<EdmAnnotation> l = null;
     public IOY<String> h = new IOY<String>();
-    public IOY<gEm> K = new IOY<gEm>();
-    public INq<String, gEm> E = new INq<String, gEm>();
+    public IOY<EdmProperty> K = new IOY<EdmProperty>();
+    public INq<String, EdmProperty> E = new INq<String, EdmProperty>();
     public INq<string, string> dfs = new INq<string, string>();
-    public IOY<VzO> U = new IOY<VzO>();
+    public IOY<EdmNavigationProperty> U = new IOY<EdmNavigationProperty>();
   }
 }
 
 namespace ceo190K {
-  internal class VzH : IComparer {
+  internal class EdmEntitySet : IComparer {
     public string H = "";
-    public VzX b = null;
+    public EdmEntityType b = null;
     public string K = "";
     public bool Q = false;
     public INq<string, string> d = new INq<string, string>();
 
     public int Compare(Object first, Object second) {
       // Sorts case-insensitively by K using ordinal rules, independent of culture. The comparers
-      // in VzL and VzO work the same way on their own keys.
-      int result = String.Compare(((VzH) first).K, ((VzH) second).K, StringComparison.OrdinalIgnoreCase);
+      // in EdmFunction and EdmNavigationProperty work the same way on their own keys.
+      int result = String.Compare(((EdmEntitySet) first).K, ((EdmEntitySet) second).K, StringComparison.OrdinalIgnoreCase);
 
       return result;
     }
@@ -168,14 +168,14 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzY : VzC {
+  internal class EdmEnumType : EdmComplexType {
     public String R = "Edm.Int32";
     public bool B = false;
   }
 }
 
 namespace ceo190K {
-  internal class VzL : IComparer {
+  internal class EdmFunction : IComparer {
     public String N = "";
     public String Y = "";
     public String b = "";
@@ -186,10 +186,10 @@ namespace ceo190K {
     public bool O = false;
     public bool W = false;
     public bool Q = false;
-    public IOY<VzK> K = new IOY<VzK>();
+    public IOY<EdmFunctionParameter> K = new IOY<EdmFunctionParameter>();
 
     public int Compare(Object first, Object second) {
-      int result = String.Compare(((VzL) first).N, ((VzL) second).N, StringComparison.OrdinalIgnoreCase);
+      int result = String.Compare(((EdmFunction) first).N, ((EdmFunction) second).N, StringComparison.OrdinalIgnoreCase);
 
       return result;
     }
@@ -197,7 +197,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzK {
+  internal class EdmFunctionParameter {
     public String e = "";
     public String r = "";
     public String K = "";
@@ -362,15 +362,15 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class Vzq {
+  internal class EdmModel {
     public string K = "";
-    public IOY<gEs> U= new IOY<gEs>();
+    public IOY<EdmSchema> U= new IOY<EdmSchema>();
     public double I = -1;
   }
 }
 
 namespace ceo190K {
-  internal class VzO : IComparer {
+  internal class EdmNavigationProperty : IComparer {
     public string P = "";
     public string R = "";
     public string Q = "";
@@ -381,10 +381,10 @@ namespace ceo190K {
     public bool h = true;
     public bool x = false;
     public bool C = false;
-    public IOY<gEP> K = null;
+    public IOY<EdmReferentialConstraint> K = null;
 
     public int Compare(Object first, Object second) {
-      int result = String.Compare(((VzO) first).P, ((VzO) second).P,StringComparison.OrdinalIgnoreCase);
+      int result = String.Compare(((EdmNavigationProperty) first).P, ((EdmNavigationProperty) second).P,StringComparison.OrdinalIgnoreCase);
 
       return result;
     }

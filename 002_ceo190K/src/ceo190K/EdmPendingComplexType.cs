@@ -2,11 +2,11 @@ namespace ceo190K {
 	/// <summary>
 	/// Holder with three fields, each empty until assigned; no member is set on construction.
 	/// </summary>
-	internal sealed class gEA {
+	internal sealed class EdmPendingComplexType {
 
-		public VzX g = null;
+		public EdmEntityType g = null;
 		
-		public gEm j = null;
+		public EdmProperty j = null;
 
 		public string R = "";
 	}
