@@ -32,7 +32,7 @@ namespace Exchange.Tests {
 			using (LocalEws ews = new LocalEws(request => FindItemResponse)) {
 				IrX input = Input(ews.Url);
 				input.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
-				IrX[] rows = new IKd(new IrX()).Ug(new FindItemOperation(), input);
+				IrX[] rows = new OperationContext(new IrX()).Ug(new FindItemOperation(), input);
 
 				Assert.Contains("<m:FindItem Traversal=\"Shallow\">", ews.LastRequest);
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" />", ews.LastRequest);
@@ -51,7 +51,7 @@ namespace Exchange.Tests {
 		public void FindItemRaisesTheServerResponseCode() {
 			string error = FindItemResponse.Replace("ResponseClass=\"Success\"><m:ResponseCode>NoError", "ResponseClass=\"Error\"><m:MessageText>The folder was not found.</m:MessageText><m:ResponseCode>ErrorFolderNotFound");
 			using (LocalEws ews = new LocalEws(request => error)) {
-				Exception ex = Assert.ThrowsAny<Exception>(() => new IKd(new IrX()).Ug(new FindItemOperation(), Input(ews.Url)));
+				Exception ex = Assert.ThrowsAny<Exception>(() => new OperationContext(new IrX()).Ug(new FindItemOperation(), Input(ews.Url)));
 				Assert.Contains("The folder was not found.", ex.Message);
 			}
 		}
@@ -66,7 +66,7 @@ namespace Exchange.Tests {
 				IrX input = Input(ews.Url);
 				input.yh("itemid", "AAA1");
 				input.yh("itemchangekey", "CK1");
-				IrX[] rows = new IKd(new IrX()).Ug(new ExchangeSendItem(), input);
+				IrX[] rows = new OperationContext(new IrX()).Ug(new ExchangeSendItem(), input);
 
 				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);
 				Assert.Contains("<t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\" />", ews.LastRequest);

@@ -38,11 +38,11 @@ namespace Exchange.Tests {
 		}
 
 		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
-		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId) {
+		private static IrX[] Run(IOperation procedure, LocalEws ews, string sql, string itemId) {
 			return Run(procedure, ews, sql, itemId, new IrX());
 		}
 
-		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId, IrX inputs) {
+		private static IrX[] Run(IOperation procedure, LocalEws ews, string sql, string itemId, IrX inputs) {
 			Nb connection = new Nb();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
@@ -54,7 +54,7 @@ namespace Exchange.Tests {
 				input.yh("ItemId", itemId);
 			}
 			AL.OW(inputs, input, true);
-			IKd context = new IKd(input);
+			OperationContext context = new OperationContext(input);
 			context.Put("connection", connection);
 			context.Put("query", sql == null ? null : SqlParser.Parse(sql));
 			procedure.R(context);

@@ -179,12 +179,12 @@ namespace ceo190K {
 			throw new bA("", XI.u("The stored procedure [{0}] does not exist.", procedure));
 		}
 
-		internal static IW Procedure(string key) {
+		internal static IOperation Procedure(string key) {
 			Type type = ExchangeProviderConfig.I.E(key);
 			if (type == null) {
 				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));
 			}
-			return (IW)Activator.CreateInstance(type);
+			return (IOperation)Activator.CreateInstance(type);
 		}
 
 		/// <summary>The columns of the select list (all for *), in its order.</summary>

@@ -87,18 +87,18 @@ namespace ceo190K {
 		/// Runs a procedure on this connection: its input holds the connection properties, its
 		/// context the connection and the parsed query; returns the rows it publishes.
 		/// </summary>
-		internal IrX[] RunProcedure(IW procedure, SqlParser query) {
+		internal IrX[] RunProcedure(IOperation procedure, SqlParser query) {
 			return RunProcedure(procedure, query, new IrX());
 		}
 
 		/// <summary>Runs a procedure with the given values among its inputs (after the connection properties).</summary>
-		internal IrX[] RunProcedure(IW procedure, SqlParser query, IrX values) {
+		internal IrX[] RunProcedure(IOperation procedure, SqlParser query, IrX values) {
 			IrX input = new IrX();
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
 			AL.OW(values, input, true);
-			IKd context = new IKd(input);
+			OperationContext context = new OperationContext(input);
 			context.Put("connection", this);
 			context.Put("query", query);
 			procedure.R(context);

@@ -10,7 +10,7 @@ namespace ceo190K {
 	/// a copy of the context's input, and e collects the responses the operation returns.
 	/// </summary>
 	internal class ExchangeProcedureBase {
-		protected internal IKd w;
+		protected internal OperationContext w;
 		protected internal IDataConnection y;
 		protected internal SqlParser O;
 		protected internal string c = "";
@@ -21,7 +21,7 @@ namespace ceo190K {
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
 		protected internal string[] P = new string[0];
 
-		protected internal void B(IKd context, bool hasTable) {
+		protected internal void B(OperationContext context, bool hasTable) {
 			w = context;
 			y = (IDataConnection)context.nn("connection");
 			O = (SqlParser)context.nn("query");

@@ -22,8 +22,8 @@ namespace ceo190K {
 	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
 	/// JSON rows.
 	/// </summary>
-	internal class GraphSearchProcedure : ODataQueryHandler, IW {
-		public new void R(IKd h) {
+	internal class GraphSearchProcedure : ODataQueryHandler, IOperation {
+		public new void R(OperationContext h) {
 			L(h);
 			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
@@ -43,11 +43,11 @@ namespace ceo190K {
 	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
 	/// URL the Graph query translator gives; each entity the service returns is published.
 	/// </summary>
-	internal abstract class GraphWriteProcedure : ODataRequestBuilder, IW, HV {
+	internal abstract class GraphWriteProcedure : ODataRequestBuilder, IOperation, IItemSink {
 		protected internal GraphQueryTranslator t;
 		protected internal string table;
 
-		public void R(IKd h) {
+		public void R(OperationContext h) {
 			L(h);
 			t = new GraphQueryTranslator();
 			t.u(h);
@@ -59,7 +59,7 @@ namespace ceo190K {
 			w.yh("format", "JSON");
 			w.yh("odataversion", "4.0");
 			Properties(query);
-			ODataService service = new ODataService(new IKd(w, this));
+			ODataService service = new ODataService(new OperationContext(w, this));
 			service.yf("4.0");
 			service.yG("JSON");
 			Send(service);
@@ -132,12 +132,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTTABLES: the Graph tables of the provider (those its procedures and slicers name), each with its href and entity type.</summary>
-	internal class GraphListTablesProcedure : IW {
+	internal class GraphListTablesProcedure : IOperation {
 		private static readonly string[][] tables = {
 			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
-		public void R(IKd output) {
+		public void R(OperationContext output) {
 			string root = gIF.V((Nb)output.nn("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
@@ -150,8 +150,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
-	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IW {
-		public new void R(IKd context) {
+	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IOperation {
+		public new void R(OperationContext context) {
 			L(context);
 			string table = context.nU("tablename");
 			TableInfo info = ms.Y(context, table, true);
@@ -163,13 +163,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
-	internal class GraphGetOAuthAccessTokenProcedure : IW {
-		public void R(IKd context) {
+	internal class GraphGetOAuthAccessTokenProcedure : IOperation {
+		public void R(OperationContext context) {
 			IrX outputs = Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
 		}
 
-		internal static IrX Outputs(IKd context) {
+		internal static IrX Outputs(OperationContext context) {
 			IrX outputs = new IrX();
 			AL.OW(context.qa(), outputs, true);
 			if (AL.fM(outputs.nX("scope"))) {
@@ -184,8 +184,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
-	internal class GraphGetOAuthAuthorizationUrlProcedure : IW {
-		public void R(IKd context) {
+	internal class GraphGetOAuthAuthorizationUrlProcedure : IOperation {
+		public void R(OperationContext context) {
 			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
@@ -196,8 +196,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
-	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IW {
-		public void R(IKd context) {
+	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IOperation {
+		public void R(OperationContext context) {
 			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}

@@ -117,13 +117,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>An operation: R runs it on a context, c describes its inputs and outputs.</summary>
-	internal interface IW {
-		void R(IKd context);
+	internal interface IOperation {
+		void R(OperationContext context);
 		string c();
 	}
 
 	/// <summary>Receives each item an operation publishes.</summary>
-	internal interface HV {
+	internal interface IItemSink {
 		void Ut(IrX item);
 	}
 
@@ -132,16 +132,16 @@ namespace ceo190K {
 	/// publishes (Ul sets a value on the current output item, qP publishes it). Published items go
 	/// to the sink given to ci, or are collected for Ug.
 	/// </summary>
-	internal class IKd {
+	internal class OperationContext {
 		private readonly IrX input;
-		private readonly HV sink;
+		private readonly IItemSink sink;
 		private readonly List<IrX> published = new List<IrX>();
 		private readonly Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 		private IrX current;
 
-		public IKd(IrX input) : this(input, null) { }
+		public OperationContext(IrX input) : this(input, null) { }
 
-		public IKd(IrX input, HV sink) {
+		public OperationContext(IrX input, IItemSink sink) {
 			this.input = input ?? new IrX();
 			this.sink = sink;
 			this.current = new IrH();
@@ -203,8 +203,8 @@ namespace ceo190K {
 			}
 		}
 		/// <summary>A context for a nested operation; it sees the same objects.</summary>
-		private IKd Child(IrX operationInput, HV operationSink) {
-			IKd child = new IKd(operationInput, operationSink);
+		private OperationContext Child(IrX operationInput, IItemSink operationSink) {
+			OperationContext child = new OperationContext(operationInput, operationSink);
 			foreach (KeyValuePair<string, object> entry in objects) {
 				child.objects[entry.Key] = entry.Value;
 			}
@@ -214,11 +214,11 @@ namespace ceo190K {
 		public IrX[] Published() {
 			return published.ToArray();
 		}
-		public void ci(IW operation, IrX operationInput, HV operationSink) {
+		public void ci(IOperation operation, IrX operationInput, IItemSink operationSink) {
 			operation.R(Child(operationInput, operationSink));
 		}
 		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
-		public void Ud(IW operation, IrX operationInput) {
+		public void Ud(IOperation operation, IrX operationInput) {
 			foreach (IrX item in Ug(operation, operationInput)) {
 				foreach (string name in item.nO()) {
 					Ul(name, item.nX(name));
@@ -226,8 +226,8 @@ namespace ceo190K {
 				qP();
 			}
 		}
-		public IrX[] Ug(IW operation, IrX operationInput) {
-			IKd child = Child(operationInput, null);
+		public IrX[] Ug(IOperation operation, IrX operationInput) {
+			OperationContext child = Child(operationInput, null);
 			operation.R(child);
 			return child.Published();
 		}

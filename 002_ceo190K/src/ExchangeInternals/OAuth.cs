@@ -34,8 +34,8 @@ namespace ceo190K {
 	/// Builds the OAuth authorization URL from its inputs (OAuthAuthorizationUrl, client_id,
 	/// callbackurl, oauthparam:* such as scope or resource, State) and publishes it as URL.
 	/// </summary>
-	internal class VzV : IW {
-		public void R(IKd context) {
+	internal class VzV : IOperation {
+		public void R(OperationContext context) {
 			IrX input = context.qa();
 			string url = input.nX("OAuthAuthorizationUrl");
 			if (AL.fM(url)) {
@@ -73,8 +73,8 @@ namespace ceo190K {
 	/// PASSWORD) to OAuthAccessTokenUrl and publishes OAuthAccessToken, OAuthRefreshToken and
 	/// ExpiresIn from the JSON answer.
 	/// </summary>
-	internal class Vzb : IW {
-		public void R(IKd context) {
+	internal class Vzb : IOperation {
+		public void R(OperationContext context) {
 			IrX input = context.qa();
 			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();

@@ -5,7 +5,7 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
 	internal static partial class ms {
-		private static Nb Connection(IKd context) {
+		private static Nb Connection(OperationContext context) {
 			return (Nb)context.nn("connection");
 		}
 
@@ -23,7 +23,7 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static TableInfo Y(IKd context, string table, bool strict) {
+		public static TableInfo Y(OperationContext context, string table, bool strict) {
 			Nb connection = Connection(context);
 			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
 		}
@@ -41,11 +41,11 @@ namespace ceo190K {
 			return new CP(connection.GetColumns(catalog, schema, table));
 		}
 
-		public static ColumnInfo[] X(IKd context, string catalog, string schema, string table) {
+		public static ColumnInfo[] X(OperationContext context, string catalog, string schema, string table) {
 			return Connection(context).GetColumns(catalog, schema, table);
 		}
 
-		public static CP J(IKd context, string catalog, string schema, string table) {
+		public static CP J(OperationContext context, string catalog, string schema, string table) {
 			return new CP(X(context, catalog, schema, table));
 		}
 
@@ -122,8 +122,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
-	internal class ODataGetOperation : ODataOperationBase, IW {
-		public void R(IKd context) {
+	internal class ODataGetOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
@@ -180,7 +180,7 @@ namespace ceo190K {
 				grant.yc("granttype", "REFRESH");
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));
-				IKd context = new IKd(grant);
+				OperationContext context = new OperationContext(grant);
 				new Vzb().R(context);
 				IrX[] token = context.Published();
 				if (token.Length > 0) {
@@ -210,7 +210,7 @@ namespace ceo190K {
 
 	internal static partial class AL {
 		/// <summary>A file an operation names, as a source of bytes.</summary>
-		public static ILt A(IKd context, string path) {
+		public static ILt A(OperationContext context, string path) {
 			return new ItH(path);
 		}
 

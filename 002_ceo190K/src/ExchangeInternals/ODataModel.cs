@@ -133,7 +133,7 @@ namespace ceo190K {
 	internal class Vzs {
 		protected internal IN T = null;
 
-		protected internal string n(IKd context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
+		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
 			Ij request = new Ij(context.qa());
 			request.lM(url);
 			request.Method(method);

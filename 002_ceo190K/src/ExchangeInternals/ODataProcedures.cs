@@ -7,19 +7,19 @@ namespace ceo190K {
 	/// by Vjt): each becomes a table with its real name, href, kind and content type; the service's
 	/// headers give the connection its CSRF token and OData version.
 	/// </summary>
-	internal class Vjb : ODataRequestBuilder, IW, HV {
+	internal class Vjb : ODataRequestBuilder, IOperation, IItemSink {
 		private string entityBaseUrl;
 		protected internal INb<string> seenNames = new INb<string>();
 		internal bool useSimpleNames = false;
 		internal bool allowResourceUrl = false;
 		internal string contentType = "";
 
-		public void R(IKd context) {
+		public void R(OperationContext context) {
 			L(context);
 			K(context);
 		}
 
-		public void K(IKd context) {
+		public void K(OperationContext context) {
 			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);

@@ -12,7 +12,7 @@ namespace ceo190K {
 	/// row a response gave (i) under the names of the table's columns (o).
 	/// </summary>
 	internal partial class ODataRequestBuilder {
-		protected internal IKd dcy = null;
+		protected internal OperationContext dcy = null;
 		protected internal IrX w = null;
 		protected internal Nb ddd = null;
 		protected internal string X = "";
@@ -31,7 +31,7 @@ namespace ceo190K {
 		private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
 		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
 
-		protected internal void L(IKd context) {
+		protected internal void L(OperationContext context) {
 			dcy = context;
 			w = new IrX();
 			AL.OW(context.qa(), w, false);
@@ -221,7 +221,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
-		public static string A(string baseUrl, string tableName, IKd context, bool strict) {
+		public static string A(string baseUrl, string tableName, OperationContext context, bool strict) {
 			string url = baseUrl + tableName;
 			TableInfo table = ms.Y(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");

@@ -260,12 +260,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>The OAuth settings of an operation's input.</summary>
-		public static gEO js(IKd context) {
+		public static gEO js(OperationContext context) {
 			return jk(context.qa());
 		}
 
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
-		public void jN(IKd context) {
+		public void jN(OperationContext context) {
 			if (AL.fM(token)) {
 				token = AL.tN(context.nU("oauthaccesstoken"), context.nU("token"));
 			}
@@ -347,11 +347,11 @@ namespace ceo190K {
 	/// publishes the one item it fills; u is the context it runs in.
 	/// </summary>
 	internal abstract class VI {
-		protected internal IKd u;
+		protected internal OperationContext u;
 
-		protected abstract void ct(IKd context);
+		protected abstract void ct(OperationContext context);
 
-		protected internal void A(IKd context) {
+		protected internal void A(OperationContext context) {
 			ct(context);
 			context.qP();
 		}

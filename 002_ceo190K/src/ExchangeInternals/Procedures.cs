@@ -6,10 +6,10 @@ namespace ceo190K {
 	/// <summary>
 	/// ADD: creates one item from the columns of an INSERT through the EWS CreateItem operation.
 	/// </summary>
-	internal class ExchangeInsertProcedure : ExchangeProcedureBase, IW, HV {
-		private IKd context;
+	internal class ExchangeInsertProcedure : ExchangeProcedureBase, IOperation, IItemSink {
+		private OperationContext context;
 
-		public void R(IKd connection) {
+		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.yh("url", context.nU("server"));
@@ -63,10 +63,10 @@ namespace ceo190K {
 	/// DELETE: deletes the items a DELETE names, by ItemId or else by the items its WHERE finds,
 	/// through the EWS DeleteItem operation.
 	/// </summary>
-	internal class ExchangeDeleteProcedure : ExchangeProcedureBase, IW, HV {
-		private IKd context;
+	internal class ExchangeDeleteProcedure : ExchangeProcedureBase, IOperation, IItemSink {
+		private OperationContext context;
 
-		public void R(IKd connection) {
+		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.yh("url", context.nU("server"));

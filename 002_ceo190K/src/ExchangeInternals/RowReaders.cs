@@ -5,7 +5,7 @@ using System.Text;
 namespace ceo190K {
 	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
 	internal interface Vs {
-		void cy(IKd settings);
+		void cy(OperationContext settings);
 	}
 
 	/// <summary>Takes the rows of a batch at once.</summary>
@@ -27,7 +27,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class JsonRowReader : IJsonReaderEvents {
 		public static int aks = 1;
-		protected internal IKd settings;
+		protected internal OperationContext settings;
 		protected internal readonly JsonEventReader parser = new JsonEventReader();
 		protected internal ItP aio = new ItP();
 		protected internal ItP u = new ItP();
@@ -52,7 +52,7 @@ namespace ceo190K {
 		private readonly List<bool> captureFirst = new List<bool>();
 		private int depth = 0;
 
-		public JsonRowReader(IKd settings) {
+		public JsonRowReader(OperationContext settings) {
 			this.settings = settings;
 			parser.V(this);
 		}
@@ -214,7 +214,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
-		internal static void Publish(IOH rows, IOj outside, IOj aik, IKd settings, VA owner) {
+		internal static void Publish(IOH rows, IOj outside, IOj aik, OperationContext settings, VA owner) {
 			foreach (object item in rows) {
 				IOH values = (IOH)item;
 				if (outside != null) {
@@ -275,7 +275,7 @@ namespace ceo190K {
 
 	/// <summary>The JSON row reader of the OData response reader.</summary>
 	internal class ResponseJsonRowReader : JsonRowReader {
-		public ResponseJsonRowReader(IKd settings) : base(settings) { }
+		public ResponseJsonRowReader(OperationContext settings) : base(settings) { }
 	}
 
 	/// <summary>
@@ -285,7 +285,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class Vm : JsonRowReader {
 		public static int ahk = 2;
-		public Vm(IKd settings) : base(settings) { }
+		public Vm(OperationContext settings) : base(settings) { }
 		/// <summary>The collection format (json or xml) of the values: the reader writes arrays as JSON.</summary>
 		public void Y(string format) { }
 		public void I(string text) { N(text); }

@@ -231,7 +231,7 @@ namespace ceo190K {
 		public static byte[] fz(string base64) {
 			return Convert.FromBase64String(base64 ?? "");
 		}
-		public static void k(IKd context, byte[] data, string path) {
+		public static void k(OperationContext context, byte[] data, string path) {
 			File.WriteAllBytes(path, data);
 		}
 		/// <summary>Whether this runs on macOS, where requests go through the platform's HTTP client.</summary>
@@ -240,7 +240,7 @@ namespace ceo190K {
 				|| (Environment.OSVersion.Platform == PlatformID.Unix && Directory.Exists("/System/Library/CoreServices"));
 		}
 		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
-		public static void mz(IKd context, object options) {
+		public static void mz(OperationContext context, object options) {
 			context.qa().yh("UsePlatformHTTPClient", "true");
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>

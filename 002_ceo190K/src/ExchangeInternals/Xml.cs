@@ -16,7 +16,7 @@ namespace ceo190K {
 	/// out of the item.
 	/// </summary>
 	internal class gg {
-		private readonly IKd context;
+		private readonly OperationContext context;
 		private string prefix = "";
 		private string contentType = "";
 		private IOj mappings;
@@ -29,7 +29,7 @@ namespace ceo190K {
 		private bool allOccurrences;
 		private INb<IrX> rows = new INb<IrX>();
 
-		public gg(IKd context) {
+		public gg(OperationContext context) {
 			this.context = context;
 		}
 

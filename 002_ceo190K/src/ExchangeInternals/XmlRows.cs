@@ -12,7 +12,7 @@ namespace ceo190K {
 	/// as B.
 	/// </summary>
 	internal class XmlRowReader : IXmlEventHandler {
-		protected internal IKd settings;
+		protected internal OperationContext settings;
 		protected internal readonly XmlEventReader parser = new XmlEventReader();
 		private IOj map = new IOj();
 		private readonly INb<string> repeats = new INb<string>();
@@ -29,7 +29,7 @@ namespace ceo190K {
 		public string o = "";
 		public int B = 0;
 
-		public XmlRowReader(IKd settings) {
+		public XmlRowReader(OperationContext settings) {
 			this.settings = settings;
 			parser.L(this);
 		}
@@ -136,7 +136,7 @@ namespace ceo190K {
 
 	/// <summary>The XML row reader under the names of the OData response reader.</summary>
 	internal class ResponseXmlRowReader : XmlRowReader {
-		public ResponseXmlRowReader(IKd settings) : base(settings) { }
+		public ResponseXmlRowReader(OperationContext settings) : base(settings) { }
 		/// <summary>The collection format of the values and the charset: the reader keeps element text as it is.</summary>
 		public void T(string format) { }
 		public void W(string charset) { }

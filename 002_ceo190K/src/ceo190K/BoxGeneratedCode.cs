@@ -10,9 +10,9 @@ namespace ceo190K {
     using System.Data.CData.Exchange;
 
     
-    class UpdateItemOperation : EwsOperationBase, IW {
+    class UpdateItemOperation : EwsOperationBase, IOperation {
         
-        public void R(IKd inputs) {
+        public void R(OperationContext inputs) {
             O = inputs;
             gg outputs = new gg(inputs);
             outputs.o("ews");
@@ -560,12 +560,12 @@ namespace ceo190K {
 
         public string w;
 
-        public void r(IKd inputs, IrX outputs)
+        public void r(OperationContext inputs, IrX outputs)
         {
             K(inputs, outputs, new VzV());
         }
 
-        public void L(IKd inputs, IrX outputs)
+        public void L(OperationContext inputs, IrX outputs)
         {
             K(inputs, outputs, new Vzb());
         }
@@ -573,7 +573,7 @@ namespace ceo190K {
         /// <summary>
         /// Connection properties override the defaults only when they are non-empty.
         /// </summary>
-        protected internal virtual void Fn(IKd inputs, IrX outputs)
+        protected internal virtual void Fn(OperationContext inputs, IrX outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
@@ -612,7 +612,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual void Fl(IKd inputs, IrX outputs)
+        protected internal virtual void Fl(OperationContext inputs, IrX outputs)
         {
             // The OAuth version is written under both "version" and "oauthversion".
             outputs.yh("version", O);
@@ -631,7 +631,7 @@ namespace ceo190K {
         /// (which sets the client id and secret), and only then is a granttype input allowed to
         /// override the grant.
         /// </summary>
-        protected internal void K(IKd inputs, IrX outputs, IW authorizer)
+        protected internal void K(OperationContext inputs, IrX outputs, IOperation authorizer)
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
@@ -759,7 +759,7 @@ namespace ceo190K {
         /// <summary>
         /// Admin consent forces the CODE grant and the admin-consent authorization URL.
         /// </summary>
-        public void Q(IKd inputs, IrX outputs) {
+        public void Q(OperationContext inputs, IrX outputs) {
             adminConsent = true;
             F = "CODE";
             K(inputs, outputs, new Vzb());
@@ -771,7 +771,7 @@ namespace ceo190K {
             outputs.yq("errorcodepath", "/json/error_codes");
         }
 
-        protected internal override void Fn(IKd inputs, IrX outputs)
+        protected internal override void Fn(OperationContext inputs, IrX outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
@@ -800,7 +800,7 @@ namespace ceo190K {
             base.Fn(inputs, outputs);
         }
 
-        protected internal override void Fl(IKd inputs, IrX outputs)
+        protected internal override void Fl(OperationContext inputs, IrX outputs)
         {
             // A resource takes precedence, so a scope is sent only when no resource is set.
             if (!AL.fM(a))

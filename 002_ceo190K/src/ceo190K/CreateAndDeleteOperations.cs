@@ -1,8 +1,8 @@
 using System;
 
 namespace ceo190K {
-	internal class CreateFolderOperation : EwsOperationBase, IW {
-		public void R( IKd input ) {
+	internal class CreateFolderOperation : EwsOperationBase, IOperation {
+		public void R( OperationContext input ) {
 			O = input;
 			gg output = new gg( O );
 			IOj mappings = new IOj();
@@ -206,8 +206,8 @@ namespace ceo190K {
 		}
 	}
 
-	internal class CreateItemOperation : EwsOperationBase, IW {
-		public void R( IKd input ) {
+	internal class CreateItemOperation : EwsOperationBase, IOperation {
+		public void R( OperationContext input ) {
 			O = input;
 			gg output = new gg( O );
 			IOj mappings = new IOj();
@@ -476,8 +476,8 @@ namespace ceo190K {
 		}
 	}
 
-	internal class DeleteFolderOperation : EwsOperationBase, IW {
-		public void R( IKd input ) {
+	internal class DeleteFolderOperation : EwsOperationBase, IOperation {
+		public void R( OperationContext input ) {
 			O = input;
 			gg output = new gg( input );
 			output.o( "ews" );

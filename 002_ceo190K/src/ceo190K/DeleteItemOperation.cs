@@ -1,6 +1,6 @@
 namespace ceo190K {
-    internal class DeleteItemOperation : EwsOperationBase, IW {
-        public void R(IKd context) {
+    internal class DeleteItemOperation : EwsOperationBase, IOperation {
+        public void R(OperationContext context) {
             O = context;
             gg parser = new gg(context);
             parser.o("ews");

@@ -16,7 +16,7 @@ namespace ceo190K
         /// The web request 
         /// </summary>
         public Ij m;
-        public IKd O;
+        public OperationContext O;
         /// <summary>
         /// Creates the web request.   Ex Helper function
         /// </summary>
@@ -100,7 +100,7 @@ namespace ceo190K
         /// <summary>
         /// Returns the connection id when it is enabled
         /// </summary>
-        private String GetConnectionId(IKd OXa)
+        private String GetConnectionId(OperationContext OXa)
         {
             String o = null;
             if (AL.tH(OXa.nU(""), false))
@@ -137,7 +137,7 @@ namespace ceo190K
         /// Builds the FieldURI and IndexedFieldURI elements for the request.
         /// </summary>
         /// <returns>String</returns>
-        public String Q(IKd properties)
+        public String Q(OperationContext properties)
         {
             String select = properties.nU("select");
             String fielduri = "          <t:FieldURI FieldURI=\"{0}\" />\r\n";
@@ -242,14 +242,14 @@ namespace ceo190K
         /// <summary>
         /// Extracts the recurrence rule during serialization
         /// </summary>
-        public void D(IKd updateProperties, String type)
+        public void D(OperationContext updateProperties, String type)
         {
             this.p(updateProperties, type, "");
         }
         /// <summary>
         /// Extracts the recurrence rule during serialization
         /// </summary>
-        public void p(IKd updateProperties, String type, String operation)
+        public void p(OperationContext updateProperties, String type, String operation)
         {
             if (AL.fM(operation))
             {

@@ -6,7 +6,7 @@ namespace ceo190K{
 /// The get object tries to find a 'folder' or an 'item' based upon the values present.
 /// it is hard to determine this upfront, so we need to do is as well.
 /// </summary>
-internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
+internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSink{
   /// <summary>
   /// The recurrence arrays v, recurringValues, recurringTypeElements and recurringMasterValues are
   /// read by a shared index, so they must stay the same length and in matching order.
@@ -48,7 +48,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
   /// paging values on r, and then runs the operation or returns early when nothing is left to
   /// fetch.
   /// </summary>
-  public void R(IKd connection){
+  public void R(OperationContext connection){
 	  context=connection;
     B(connection,true);
     
@@ -712,7 +712,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IW,HV{
   private int totalItemsInView;
   private int pageSize;
   
-  private IKd context;
+  private OperationContext context;
   private static string calendarTables;
   public static string[] v;//recurrence property types
   private static string[] recurringValues;//recurrence property types values (when exchange tells us that a row is recurring, these are the actual types it can be

@@ -5,8 +5,8 @@ namespace ceo190K{
 /// Exchange doesn't natively look at the structure of the data, it needs a view - so we peform a get object for a view definition, and stream that
 /// into the get views provider to format the results for uswith the schema
 /// </summary>
-internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IW,HV{
-  public void R(IKd connection){
+internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation,IItemSink{
+  public void R(OperationContext connection){
     w=connection;
     B(connection,false);
     

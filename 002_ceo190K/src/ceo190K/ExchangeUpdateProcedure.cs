@@ -5,10 +5,10 @@ namespace ceo190K{
 /// <summary>
 /// Updates an existing entity.
 /// </summary>
-internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IW,HV{
-  private IKd context;
+internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSink{
+  private OperationContext context;
 
-  public void R(IKd connection){
+  public void R(OperationContext connection){
     context=connection;
     B(context,true);
 		IrX referenceSchema=context.qJ();

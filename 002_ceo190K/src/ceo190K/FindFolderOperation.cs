@@ -1,6 +1,6 @@
 namespace ceo190K {
-    internal class FindFolderOperation : EwsOperationBase, IW {
-        public void R(IKd context) {
+    internal class FindFolderOperation : EwsOperationBase, IOperation {
+        public void R(OperationContext context) {
             O = context;
             gg parser = new gg(context);
             parser.o("ews");

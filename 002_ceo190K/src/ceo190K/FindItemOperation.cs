@@ -8,8 +8,8 @@ namespace ceo190K  {
 	/// Runs a FindItem search over one folder, a named folder or all folders, returning either an
 	/// indexed page of items or a calendar date range.
 	/// </summary>
-	internal class FindItemOperation : EwsOperationBase, IW {
-		public void R(IKd input) {
+	internal class FindItemOperation : EwsOperationBase, IOperation {
+		public void R(OperationContext input) {
 			O = input;
 			gg parser = new gg(O);
 			IOj mappings = new IOj();

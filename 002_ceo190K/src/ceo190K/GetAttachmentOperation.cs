@@ -6,8 +6,8 @@ namespace ceo190K  {
 	/// Fetches attachments by ID, returns their fields and content, and can write each file into
 	/// AttachmentFolder.
 	/// </summary>
-	internal class GetAttachmentOperation : EwsOperationBase, IW {
-		public void R(IKd input) {
+	internal class GetAttachmentOperation : EwsOperationBase, IOperation {
+		public void R(OperationContext input) {
 			O = input;
 			gg parser = new gg(input);
 			parser.o("ews");

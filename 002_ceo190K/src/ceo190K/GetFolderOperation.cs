@@ -6,10 +6,10 @@ namespace ceo190K  {
 	/// Runs GetFolder on a single folder ID and maps the requested fields for each folder type the
 	/// response might hold.
 	/// </summary>
-	internal class GetFolderOperation : EwsOperationBase, IW {
+	internal class GetFolderOperation : EwsOperationBase, IOperation {
 		private static string ResponsePath = "/Envelope/Body/GetFolderResponse/ResponseMessages/GetFolderResponseMessage";
 
-		public void R(IKd input) {
+		public void R(OperationContext input) {
 			O = input;
 			gg parser = new gg(input);
 			parser.o("ews");

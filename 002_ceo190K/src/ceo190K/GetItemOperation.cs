@@ -8,9 +8,9 @@ namespace ceo190K
    /// as rows. Attendee tables and Calendar or Tasks folders take separate paths after the response
    /// arrives.
    /// </summary>
-   internal class GetItemOperation : EwsOperationBase, IW
+   internal class GetItemOperation : EwsOperationBase, IOperation
    {
-      public void R(IKd mirorelBox)
+      public void R(OperationContext mirorelBox)
       {
          O = mirorelBox;
          gg writer = new gg(O);

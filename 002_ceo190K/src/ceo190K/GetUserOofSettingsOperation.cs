@@ -7,9 +7,9 @@ namespace ceo190K
     /// Reads a user's out-of-office settings with GetUserOofSettingsRequest and writes them as one
     /// row.
     /// </summary>
-    internal class GetUserOofSettingsOperation : EwsOperationBase, IW
+    internal class GetUserOofSettingsOperation : EwsOperationBase, IOperation
     {
-        public void R(IKd mirorelBox)
+        public void R(OperationContext mirorelBox)
         {
             O = mirorelBox;
             gg writer = new gg(mirorelBox);

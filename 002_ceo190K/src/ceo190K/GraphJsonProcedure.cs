@@ -5,13 +5,13 @@ namespace ceo190K{
 /// <summary>
 /// Base class for commands sent as JSON requests to the service
 /// </summary>
-internal class GraphJsonProcedure:ODataRequestBuilder,IW{
+internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   protected internal string g;
 	protected internal string M;
 	protected internal string f;
   protected internal string Q;
 	protected internal string O;
-  public void R(IKd context){
+  public void R(OperationContext context){
 		// The steps run in this order: set up and resolve the route, let the subclass build g and
 		// M, send the request, then publish the results.
 		o(context);
@@ -20,7 +20,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IW{
 		gJ();
   }
   
-  public virtual void o(IKd context){
+  public virtual void o(OperationContext context){
     L(context);
     gIF.I(w);
     ResolveRoute((Nb)context.nn("connection"));

@@ -4,8 +4,8 @@ using System.ComponentModel;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-  internal class GraphListViewsProcedure : Vjb, IW {
-    public void R(IKd output) {
+  internal class GraphListViewsProcedure : Vjb, IOperation {
+    public void R(OperationContext output) {
       dda = false;
 
       i(output, "EventInstances", gIF.V((Nb)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
@@ -14,7 +14,7 @@ namespace ceo190K {
       i(output, "EventAttachments", gIF.V((Nb)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
-    public static void i(IKd output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
+    public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
       output.Ul("TableName", tableName);
       output.Ul("other:TableRealName", tableName);
       output.Ul("Description", tableName + " view for Outlook data provider.");
@@ -108,7 +108,7 @@ namespace ceo190K {
     }
 
     private Nb graph;
-    public void u(IKd input) {
+    public void u(OperationContext input) {
       Nb connection = graph = (Nb)input.nn("connection");
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
@@ -300,7 +300,7 @@ namespace ceo190K {
     internal EvdeFen.Sql.ColumnInfo djw = null;
     private string recordId = null;
 
-    private void LoadUserAndGroup(IKd input) {
+    private void LoadUserAndGroup(OperationContext input) {
       Nb connection = (Nb)input.nn("connection");
       noCurrentUser = gIK.r(connection);
 

@@ -8,12 +8,12 @@ namespace ceo190K
     /// <summary>
     /// Tests the connection to Microsoft Graph.
     /// </summary>
-    internal class GraphTestConnectionProcedure : VjN, IW
+    internal class GraphTestConnectionProcedure : VjN, IOperation
     {
         /// <summary>
         /// Authenticates and sends a test request to Microsoft Graph.
         /// </summary>
-        public void R(IKd connectionProperties)
+        public void R(OperationContext connectionProperties)
         {
             base.L(connectionProperties);
             this.dde = "4.0";

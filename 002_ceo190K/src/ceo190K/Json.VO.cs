@@ -65,7 +65,7 @@ namespace ceo190K {
 
 		protected internal bool aml;
 
-		protected internal IKd amm;
+		protected internal OperationContext amm;
 
 		protected internal JsonEventReader h;
 

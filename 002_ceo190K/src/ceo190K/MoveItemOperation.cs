@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace ceo190K
 {
-   internal class MoveItemOperation : EwsOperationBase, IW
+   internal class MoveItemOperation : EwsOperationBase, IOperation
    {
       /// <summary>
       /// Names that match this list, without regard to case, are sent as DistinguishedFolderId. Any
@@ -22,7 +22,7 @@ namespace ceo190K
       /// Moves one item, given by its id and change key, into a distinguished folder or a folder
       /// found by display name, and writes the move result as a row.
       /// </summary>
-      public void R(IKd mirorelBox)
+      public void R(OperationContext mirorelBox)
       {
          O = mirorelBox;
          gg writer = new gg(mirorelBox);
@@ -158,7 +158,7 @@ namespace ceo190K
       /// Finds a folder id by exact DisplayName match through a FindFolderOperation query run on a copy of the box
       /// inputs. If several folders match, the last row with a display name wins.
       /// </summary>
-      public string GetFolderID(IKd mirorelBox,string platform)
+      public string GetFolderID(OperationContext mirorelBox,string platform)
       {
          string FolderID = "";
 

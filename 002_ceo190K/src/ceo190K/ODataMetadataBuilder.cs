@@ -2,13 +2,13 @@ namespace ceo190K {
     using EvdeFen.Sql;
     using System;
 
-    internal class ODataMetadataBuilder : ODataRequestBuilder, IW {
-        public void R(IKd connection) {
+    internal class ODataMetadataBuilder : ODataRequestBuilder, IOperation {
+        public void R(OperationContext connection) {
             this.L(connection);
             p(connection);
         }
 
-        public void p(IKd connection) {
+        public void p(OperationContext connection) {
             tableName = connection.nU("tablename");
             // With no entity set name given, the table name is used.
             if (entitySetName.Equals("")) {
@@ -133,7 +133,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual void AddAllTables(EdmModel metadata, IKd connection) {
+        protected internal virtual void AddAllTables(EdmModel metadata, OperationContext connection) {
             if (metadata == null) {
                 return;
             }
@@ -156,7 +156,7 @@ namespace ceo190K {
             }
         }
 
-        private void AddEntityTypeTable(EdmModel metadata, IKd connection, string entityType, string table, EdmEntitySet link) {
+        private void AddEntityTypeTable(EdmModel metadata, OperationContext connection, string entityType, string table, EdmEntitySet link) {
             if (metadata == null) {
                 return;
             }
@@ -184,7 +184,7 @@ namespace ceo190K {
             }
         }
 
-        private void AddNamedTable(EdmModel metadata, IKd connection, string table) {
+        private void AddNamedTable(EdmModel metadata, OperationContext connection, string table) {
             if (metadata == null) {
                 return;
             }
@@ -217,7 +217,7 @@ namespace ceo190K {
         /// The base-type chain is walked first, so inherited properties are listed before the
         /// entity's own properties. Only the first schema that resolves the base type is used.
         /// </summary>
-        protected internal virtual void AddEntityColumns(EdmModel metadata, IKd connection, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
+        protected internal virtual void AddEntityColumns(EdmModel metadata, OperationContext connection, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
             if (!AL.fM(entity.k)) {
                 foreach (EdmSchema candidate in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
@@ -261,7 +261,7 @@ namespace ceo190K {
             this.AddPseudoColumns(StripNamespace(entityType), root.I, table);
         }
 
-        protected internal virtual void AddNavigationViews(EdmModel metadata, IKd connection) {
+        protected internal virtual void AddNavigationViews(EdmModel metadata, OperationContext connection) {
             bool useSimpleNames = ddd.eP("UseSimpleNames", false);
             foreach (EdmSchema root in metadata.U) {
                 foreach (EdmEntitySet link in root.O) {

@@ -22,7 +22,7 @@ namespace ceo190K {
         private bool getAnnotations = false;
         private bool getFunctions = false;
 
-        public ODataMetadataParser(IKd settings) {
+        public ODataMetadataParser(OperationContext settings) {
             dfv = settings;
             string url = settings.nU("url");
             if (!AL.fM(settings.nU(""))) {

@@ -2,7 +2,7 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataOperationBase {
 		protected internal ODataService C;
-		protected internal void H(IKd context) {
+		protected internal void H(OperationContext context) {
 			bool check = AL.fM(context.nU("odataversion"));
 			if (!check) {
 				this.C.yf(context.nU("odataversion"));

@@ -2,12 +2,12 @@ using System;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-    internal class ODataQueryHandler : ODataRequestBuilder, IW, HV {
-        public void R(IKd h) {
+    internal class ODataQueryHandler : ODataRequestBuilder, IOperation, IItemSink {
+        public void R(OperationContext h) {
             L(h);
             T(h);
         }
-        public void T(IKd h) {
+        public void T(OperationContext h) {
             if (ddq == null)
                 ddq = new ODataQueryTranslator();
             if (AL.fM(X))
@@ -422,7 +422,7 @@ namespace ceo190K {
         /// a parent URL. dda is cleared for that call and restored only on success, so on failure
         /// it stays false.
         /// </summary>
-        private bool ApplyParentFilter(IKd query, IrX parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
+        private bool ApplyParentFilter(OperationContext query, IrX parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
             INq<String, ODataColumn> filters = new INq<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
             String entitySet = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
@@ -473,7 +473,7 @@ namespace ceo190K {
                 }
             }
         }
-        private static void CollectReflectValues(ColumnInfo[] columns, String property, IKd query, SqlConditionNode criteria, INq<String, String> values) {
+        private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, INq<String, String> values) {
             foreach (ColumnInfo column in columns) {
                 if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)

@@ -173,7 +173,7 @@ namespace ceo190K {
         /// collectionformat, pushOnNavigation, parentType and navigationType. Both must run after
         /// those fields are assigned.
         /// </summary>
-        public ODataResponseReader(IKd settings) {
+        public ODataResponseReader(OperationContext settings) {
             dfv = settings;
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
@@ -430,7 +430,7 @@ namespace ceo190K {
         /// Builds the JSON path maps. In navigation mode, when pushOnNavigation is set, rows come
         /// from pagingReader. Otherwise they come from jsonReader.
         /// </summary>
-        private void ConfigureJson(IKd settings) {
+        private void ConfigureJson(OperationContext settings) {
             string[] collections = null;
             if (!AL.fM(settings.nU("collections"))) {
                 collections = AL.mm(settings.nU("collections"), true);
@@ -605,7 +605,7 @@ namespace ceo190K {
         /// Adds one mapping per "renamepath" entry under the given prefix. Each renamepath is
         /// paired with the "rename" value at the same index.
         /// </summary>
-        private static void AddRenamePaths(IKd settings, string prefix, IOj map) {
+        private static void AddRenamePaths(OperationContext settings, string prefix, IOj map) {
             if (settings.ni("renamepath") > 0) {
                 for (int index = 0; index < settings.ni("renamepath"); index++) {
                     map.j(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
@@ -616,7 +616,7 @@ namespace ceo190K {
         /// Builds the Atom XML path maps. An explicit "repeatpath" overrides every parentType and
         /// navigation choice.
         /// </summary>
-        private void ConfigureXml(IKd settings) {
+        private void ConfigureXml(OperationContext settings) {
             this.xmlReader = new ResponseXmlRowReader(settings);
             this.xmlReader.T(!AL.fM(CollectionFormat) ? CollectionFormat : "xml");
             this.xmlReader.A(true);
@@ -710,7 +710,7 @@ namespace ceo190K {
         /// Adds response headers and cookies as extra output rows when capture was requested.
         /// Capture is turned off after one read, so only the first response is recorded.
         /// </summary>
-        public void cy(IKd settings) {
+        public void cy(OperationContext settings) {
             IOj headers = null;
             IOj cookies = null;
             int index;
@@ -820,7 +820,7 @@ namespace ceo190K {
         public string NextLink = null;
         public int RowCount = 0;
         private bool reachedObjectEnd = false;
-        public ODataJsonReader(IKd settings) : base(settings) {
+        public ODataJsonReader(OperationContext settings) : base(settings) {
         }
         /// <summary>
         /// When a next link exists and at least one row was read, the links are joined with "|" and

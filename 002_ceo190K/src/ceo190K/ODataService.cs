@@ -15,7 +15,7 @@ using System.Security;
 namespace ceo190K {
             internal class ODataService
             {
-                protected internal IKd dfv;
+                protected internal OperationContext dfv;
                 protected internal INq<string, ODataColumn> u = new INq<string, ODataColumn>();
                 protected internal string dfw = "utf-8";
                 protected internal string J = "";
@@ -31,7 +31,7 @@ namespace ceo190K {
                 private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
                 public ODataService() {
                 }
-                public ODataService(IKd options) {
+                public ODataService(OperationContext options) {
                     dfv = options;
                     
                     //Use Custom Date Format if Specified
@@ -854,7 +854,7 @@ namespace ceo190K {
                         dfw = charset;
                     }
                 }
-                private string GetLink(IKd options) {
+                private string GetLink(OperationContext options) {
                     string link;
                     if(!AL.fM(options.nU("link"))) {
                         link = options.nU("link");

@@ -53,8 +53,8 @@ retryDelay = Ob.Q(k);
 maxRetries = Ob.A(k);
 }
 private void Execute(FX.pU request) {
-if (request.y is IW) {
-ExecuteStatement((IW)request.y, request);
+if (request.y is IOperation) {
+ExecuteStatement((IOperation)request.y, request);
 }
 else if (request.y is string) {
 ExecuteNamed((string)request.y, request);
@@ -63,7 +63,7 @@ else {
 throw new bA("CoreException", "Unsupported operation.");
 }
 }
-private void ExecuteStatement(IW statement, FX.pU request) {
+private void ExecuteStatement(IOperation statement, FX.pU request) {
 request.o.Ud(statement, parameters);
 }
 private void ExecuteNamed(string operationName, FX.pU request) {

@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using System;
-	internal class VjC : VI, IW {
+	internal class VjC : VI, IOperation {
 		public string c() {
 			string info;
 			string[] parts = new string[7];
@@ -14,10 +14,10 @@ namespace ceo190K {
 			info = string.Concat(parts);
 			return info;
 		}
-		public void R(IKd context) {
+		public void R(OperationContext context) {
 			this.A(context);
 		}
-		protected override void ct(IKd context) {
+		protected override void ct(OperationContext context) {
 			string method = context.nU("method");
 			bool check = !AL.tL(method, "POST") || !AL.x();
 			if (!check) {

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjL : ODataOperationBase, IW {
-		public void R(IKd context) {
+	internal class VjL : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.W(context.nU(""));

@@ -1,10 +1,10 @@
 namespace ceo190K {
-	internal class VjN : ODataRequestBuilder, IW, HV {
-		public void R(IKd context) {
+	internal class VjN : ODataRequestBuilder, IOperation, IItemSink {
+		public void R(OperationContext context) {
 			this.L(context);
 			K(context);
 		}
-		public void K(IKd context) {
+		public void K(OperationContext context) {
 			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			w.yh("addHeadersToOutput", "true");
@@ -14,7 +14,7 @@ namespace ceo190K {
 				w.yq("header:value", "Fetch");
 			}
 
-			context.ci((IW)new Vjt(), w, (HV)this);
+			context.ci((IOperation)new Vjt(), w, (IItemSink)this);
 			check = m;
 			if (!check) {
 				throw gEV.V("Test Connection", "Unrecognized response from the server.", new object[0]);

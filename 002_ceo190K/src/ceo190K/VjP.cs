@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using System;
-	internal class VjP : VI, IW {
+	internal class VjP : VI, IOperation {
 		public string c() {
 			string info;
 			string[] parts = new string[5];
@@ -12,10 +12,10 @@ namespace ceo190K {
 			info = string.Concat(parts);
 			return info;
 		}
-		public void R(IKd context) {
+		public void R(OperationContext context) {
 			this.A(context);
 		}
-		protected override void ct(IKd context) {
+		protected override void ct(OperationContext context) {
 			bool check = !AL.x();
 			if (!check) {
 				string[] names = new string[1];

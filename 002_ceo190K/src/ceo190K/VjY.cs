@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjY : ODataOperationBase, IW {
-		public void R(IKd context) {
+	internal class VjY : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.f(context.nU("sourceid"), context.nU("destinationid"), context.nU("destinationentityset"));

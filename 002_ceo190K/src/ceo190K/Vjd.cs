@@ -1,12 +1,12 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vjd : ODataRequestBuilder, IW, HV {
-		public void R(IKd context) {
+	internal class Vjd : ODataRequestBuilder, IOperation, IItemSink {
+		public void R(OperationContext context) {
 			this.L(context);
 			this.A(context);
 		}
-		public void A(IKd context) {
+		public void A(OperationContext context) {
 			string fromTable = dcy.nU("fromtable");
 			ColumnInfo[] columns = ms.j((IDataConnection)ddd, fromTable);
 			string fromKeyType = "";
@@ -79,7 +79,7 @@ namespace ceo190K {
 				}
 			}
 
-			context.ci((IW)new Vjj(), w, (HV)this);
+			context.ci((IOperation)new Vjj(), w, (IItemSink)this);
 		}
 		public string c() {
 			string info = "";

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjj : ODataOperationBase, IW {
-		public void R(IKd context) {
+	internal class Vjj : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.m(context.nU("sourceid"), context.nU("destinationid"));

@@ -31,7 +31,7 @@ namespace ceo190K {
 
 			return result;
 		}
-		public static void u(IKd context, IOj cookies) {
+		public static void u(OperationContext context, IOj cookies) {
 			string allCookies = "";
 			IOF names = cookies.N();
 			bool check;
@@ -55,7 +55,7 @@ namespace ceo190K {
 
 			context.Ul("allcookies", allCookies);
 		}
-		public static void x(IKd context, IOj headers) {
+		public static void x(OperationContext context, IOj headers) {
 			IOF names = headers.N();
 			bool check;
 			while (names.nM()) {
@@ -78,7 +78,7 @@ namespace ceo190K {
 			string guid = AL.fN(AL.QM(Encoding.ASCII.GetBytes(content)));
 			return guid;
 		}
-		public static Ij r(IKd context) {
+		public static Ij r(OperationContext context) {
 			IrX settings = context.qa();
 			bool pooled = settings.ns("connectionpoolkey") > 0;
 			if (!pooled) {

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjt : ODataOperationBase, IW {
-		public void R(IKd context) {
+	internal class Vjt : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.N();

@@ -3,8 +3,8 @@ using System;
 using System.Collections;
 
 namespace ceo190K {
-  internal class Vzu : Vzs, IW {
-    public void R(IKd context) {
+  internal class Vzu : Vzs, IOperation {
+    public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
@@ -43,8 +43,8 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzW : Vzs, IW {
-    public void R(IKd context) {
+  internal class VzW : Vzs, IOperation {
+    public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
         if (!url.EndsWith("/")) {

@@ -50,7 +50,7 @@ namespace ceo190K {
 
 		private bool outputEntities = true;
 
-		public gEu(IKd reader) {
+		public gEu(OperationContext reader) {
 			dfv = reader;
 			xmlParser = new XmlEventReader();
 			xmlParser.L(this);

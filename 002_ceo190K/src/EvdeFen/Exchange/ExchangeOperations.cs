@@ -6,15 +6,15 @@ using EvdeFen.Sql;
 namespace ceo190K
 {
 	// Represents the base operation in order to implement MIROREL features in a generic manner.
-	internal class ExchangeBaseOperation : ExchangeProcedureBase, IW, HV
+	internal class ExchangeBaseOperation : ExchangeProcedureBase, IOperation, IItemSink
 	{
-		private IKd _oRequest;
+		private OperationContext _oRequest;
 
 		// Factory-method for creating a Exchange operation class.
 		// 'sOperation' must be one of the supported Exchange operation names.
-		public static IW GetOperation(string sOperation)
+		public static IOperation GetOperation(string sOperation)
 		{
-			IW oRet = null;
+			IOperation oRet = null;
 
 			if (sOperation.Equals("ewsSendItem"))
 			{
@@ -59,7 +59,7 @@ namespace ceo190K
 		}
 
 		// Gathers all inputs for the Exchange operation...
-		public void R(IKd req)
+		public void R(OperationContext req)
 		{
 			_oRequest = req;
 			// Inputs are validated before reading the operation name, because everything below
@@ -240,9 +240,9 @@ namespace ceo190K
 	} // end class
 
 	// Adds attendees to a calendar item or updates existing ones.
-	internal class OperationEWSAddAttendee : ExchangeProcedureBase, IW, HV
+	internal class OperationEWSAddAttendee : ExchangeProcedureBase, IOperation, IItemSink
 	{
-		private IKd _oRequest;
+		private OperationContext _oRequest;
 
         public string c()
         {
@@ -251,7 +251,7 @@ namespace ceo190K
 			return sRet;
 		}
         // Gathers all inputs for the operation...
-        public void R(IKd req)
+        public void R(OperationContext req)
 		{
 			_oRequest = req;
 			B(_oRequest, true);

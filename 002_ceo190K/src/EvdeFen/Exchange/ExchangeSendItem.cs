@@ -10,13 +10,13 @@ namespace ceo190K {
   /// Sends an existing item through the EWS SendItem operation and, unless told otherwise, saves a
   /// copy to a folder; the response class, code and text become the output row.
   /// </summary>
-  class ExchangeSendItem : EwsOperationBase, IW {
+  class ExchangeSendItem : EwsOperationBase, IOperation {
 
     /// <summary>
     /// Builds the SOAP request, sends it and parses the reply; a SOAP fault in the reply is turned
     /// into an ExchangeException before being wrapped in a TDSException.
     /// </summary>
-    public void R(IKd mirorel) {
+    public void R(OperationContext mirorel) {
       O = mirorel;
       gg log = new gg(mirorel);
       log.o("ews");

@@ -10,9 +10,9 @@ namespace ceo190K {
   /// Changes properties of one folder through EWS UpdateFolder and returns the new folder id and
   /// change key.
   /// </summary>
-  class ExchangeUpdateFolder : EwsOperationBase, IW {
+  class ExchangeUpdateFolder : EwsOperationBase, IOperation {
 
-    public void R(IKd mirorel) {
+    public void R(OperationContext mirorel) {
       O = mirorel;
       gg log = new gg(mirorel);
       log.o("ews");

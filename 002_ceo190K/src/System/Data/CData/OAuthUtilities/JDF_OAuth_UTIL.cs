@@ -71,7 +71,7 @@ namespace System.Data.CData.OAuthUtilities {
 		internal const int WEB_SERVER = 5;
 
 		//Constructors
-		public OAuthUtils(IKd aConnection) {
+		public OAuthUtils(OperationContext aConnection) {
 			JSObj = new t();
 			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
