@@ -14,8 +14,8 @@ namespace Exchange.Tests {
 			"<t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/><t:Subject>Launch</t:Subject><t:IsRecurring>false</t:IsRecurring></t:CalendarItem>" +
 			"</t:Items></m:RootFolder></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse></s:Body></s:Envelope>";
 
-		private static IrX Input(string server) {
-			IrX input = new IrX();
+		private static OperationItem Input(string server) {
+			OperationItem input = new OperationItem();
 			input.yh("server", server);
 			input.yh("authscheme", "NONE");
 			input.yh("platform", "Exchange2013");
@@ -30,9 +30,9 @@ namespace Exchange.Tests {
 		[Fact]
 		public void FindItemSendsTheRestrictionAndReadsEachCalendarItem() {
 			using (LocalEws ews = new LocalEws(request => FindItemResponse)) {
-				IrX input = Input(ews.Url);
+				OperationItem input = Input(ews.Url);
 				input.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
-				IrX[] rows = new OperationContext(new IrX()).Ug(new FindItemOperation(), input);
+				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new FindItemOperation(), input);
 
 				Assert.Contains("<m:FindItem Traversal=\"Shallow\">", ews.LastRequest);
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" />", ews.LastRequest);
@@ -51,7 +51,7 @@ namespace Exchange.Tests {
 		public void FindItemRaisesTheServerResponseCode() {
 			string error = FindItemResponse.Replace("ResponseClass=\"Success\"><m:ResponseCode>NoError", "ResponseClass=\"Error\"><m:MessageText>The folder was not found.</m:MessageText><m:ResponseCode>ErrorFolderNotFound");
 			using (LocalEws ews = new LocalEws(request => error)) {
-				Exception ex = Assert.ThrowsAny<Exception>(() => new OperationContext(new IrX()).Ug(new FindItemOperation(), Input(ews.Url)));
+				Exception ex = Assert.ThrowsAny<Exception>(() => new OperationContext(new OperationItem()).Ug(new FindItemOperation(), Input(ews.Url)));
 				Assert.Contains("The folder was not found.", ex.Message);
 			}
 		}
@@ -63,10 +63,10 @@ namespace Exchange.Tests {
 				"<m:SendItemResponseMessage ResponseClass=\"Success\"><m:ResponseCode>NoError</m:ResponseCode></m:SendItemResponseMessage>" +
 				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
 			using (LocalEws ews = new LocalEws(request => reply)) {
-				IrX input = Input(ews.Url);
+				OperationItem input = Input(ews.Url);
 				input.yh("itemid", "AAA1");
 				input.yh("itemchangekey", "CK1");
-				IrX[] rows = new OperationContext(new IrX()).Ug(new ExchangeSendItem(), input);
+				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new ExchangeSendItem(), input);
 
 				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);
 				Assert.Contains("<t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\" />", ews.LastRequest);

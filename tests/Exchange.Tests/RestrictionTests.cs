@@ -5,7 +5,7 @@ using Xunit;
 namespace Exchange.Tests {
 	/// <summary>The WHERE of a Calendar query as the EWS restriction EwsRestrictionBuilder builds from it.</summary>
 	public class RestrictionTests {
-		private static string Restriction(string where, IrX view) {
+		private static string Restriction(string where, OperationItem view) {
 			SqlParser query = SqlParser.Parse("SELECT * FROM [Calendar] WHERE " + where);
 			CP columns = new CP(new Nb().GetColumns(null, null, "Calendar"));
 			return new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
@@ -15,7 +15,7 @@ namespace Exchange.Tests {
 
 		[Fact]
 		public void ComparisonsLikeInAndLogicBecomeRestrictionElements() {
-			IrX view = new IrX();
+			OperationItem view = new OperationItem();
 			Assert.Equal("<t:Contains ContainmentMode=\"Prefixed\" ContainmentComparison=\"Exact\" >" + Subject + "<t:Constant Value=\"Lau\" /></t:Contains>", Restriction("Subject LIKE 'Lau%'", view));
 			Assert.Equal("<t:Contains ContainmentMode=\"Substring\" ContainmentComparison=\"Exact\" >" + Subject + "<t:Constant Value=\"aun\" /></t:Contains>", Restriction("Subject LIKE '%aun%'", view));
 			Assert.Equal("<t:Or><t:IsEqualTo>" + Subject + "<t:FieldURIOrConstant><t:Constant Value=\"A\" /></t:FieldURIOrConstant></t:IsEqualTo>" +
@@ -28,19 +28,19 @@ namespace Exchange.Tests {
 
 		[Fact]
 		public void StartAndEndBoundsBecomeTheCalendarViewAndRecurrenceStaysClientSide() {
-			IrX view = new IrX();
+			OperationItem view = new OperationItem();
 			// With both bounds the second is left to the calendar view; dates go out in ISO form.
 			Assert.Equal("<t:IsGreaterThanOrEqualTo><t:FieldURI FieldURI=\"calendar:Start\" /><t:FieldURIOrConstant><t:Constant Value=\"2024-03-01T00:00:00Z\" /></t:FieldURIOrConstant></t:IsGreaterThanOrEqualTo>",
 				Restriction("[Start] >= '2024-03-01' AND [End] <= '2024-03-31'", view));
 			Assert.Equal("true", view.nX("UseCalendarView"));
 			Assert.Equal("2024-03-01", view.nX("CalendarStartValue"));
 			Assert.Equal("2024-03-31", view.nX("CalendarEndValue"));
-			Assert.Equal("", Restriction("IsRecurring = True", new IrX()));
+			Assert.Equal("", Restriction("IsRecurring = True", new OperationItem()));
 		}
 
 		[Fact]
 		public void ALeadingWildcardAloneIsRefused() {
-			Assert.ThrowsAny<System.Exception>(() => Restriction("Subject LIKE '%aun'", new IrX()));
+			Assert.ThrowsAny<System.Exception>(() => Restriction("Subject LIKE '%aun'", new OperationItem()));
 		}
 	}
 }

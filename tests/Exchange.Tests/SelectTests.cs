@@ -33,20 +33,20 @@ namespace Exchange.Tests {
 				"</t:CalendarItem></m:Items></m:GetItemResponseMessage></m:ResponseMessages></m:GetItemResponse>");
 		}
 
-		private static IrX[] Select(LocalEws ews, string sql, List<string> requests) {
+		private static OperationItem[] Select(LocalEws ews, string sql, List<string> requests) {
 			return Run(new ExchangeSelectProcedure(), ews, sql, null);
 		}
 
 		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
-		private static IrX[] Run(IOperation procedure, LocalEws ews, string sql, string itemId) {
-			return Run(procedure, ews, sql, itemId, new IrX());
+		private static OperationItem[] Run(IOperation procedure, LocalEws ews, string sql, string itemId) {
+			return Run(procedure, ews, sql, itemId, new OperationItem());
 		}
 
-		private static IrX[] Run(IOperation procedure, LocalEws ews, string sql, string itemId, IrX inputs) {
+		private static OperationItem[] Run(IOperation procedure, LocalEws ews, string sql, string itemId, OperationItem inputs) {
 			Nb connection = new Nb();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
-			IrX input = new IrX();
+			OperationItem input = new OperationItem();
 			input.yh("server", ews.Url);
 			input.yh("authscheme", "NONE");
 			input.yh("platform", "Exchange2013");
@@ -72,7 +72,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return request.Contains("<m:GetItem") ? GetItem() : Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
+				OperationItem[] rows = Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
 
 				Assert.Equal(2, requests.Count);
 				Assert.Contains("<m:UpdateItem", requests[1]);
@@ -107,7 +107,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return Reply("CreateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"NEW1\" ChangeKey=\"CK9\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new ExchangeInsertProcedure(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
+				OperationItem[] rows = Run(new ExchangeInsertProcedure(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
 
 				Assert.Contains("<CreateItem", requests[0]);
 				Assert.Contains("<t:CalendarItem><t:Subject>Review</t:Subject><t:Location>Room 2</t:Location></t:CalendarItem>", requests[0]);
@@ -125,7 +125,7 @@ namespace Exchange.Tests {
 				if (request.Contains("<m:GetItem")) return GetItem();
 				return Reply("DeleteItem", "");
 			})) {
-				IrX[] rows = Run(new ExchangeDeleteProcedure(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
+				OperationItem[] rows = Run(new ExchangeDeleteProcedure(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
 
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" />", requests[0]);
 				Assert.Contains("<m:DeleteItem", requests[requests.Count - 1]);
@@ -141,7 +141,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return request.Contains("<m:FindItem") ? FindItem() : GetItem();
 			})) {
-				IrX[] rows = Select(ews, "SELECT * FROM [Calendar] WHERE Subject = 'Launch'", requests);
+				OperationItem[] rows = Select(ews, "SELECT * FROM [Calendar] WHERE Subject = 'Launch'", requests);
 
 				Assert.Equal(2, requests.Count);
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" /><t:FieldURIOrConstant><t:Constant Value=\"Launch\" /></t:FieldURIOrConstant></t:IsEqualTo></m:Restriction>", requests[0]);
@@ -149,7 +149,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<m:GetItem>", requests[1]);
 				Assert.Contains("Id=\"AAA2\"", requests[1]);
 
-				IrX row = Assert.Single(rows);
+				OperationItem row = Assert.Single(rows);
 				Assert.Equal("AAA2", row.nX("ItemId"));
 				Assert.Equal("Launch", row.nX("Subject"));
 				Assert.Equal("Go live", row.nX("Body"));
@@ -191,10 +191,10 @@ namespace Exchange.Tests {
 				}
 				return Reply("UpdateFolder", "<m:Folders><t:Folder><t:FolderId Id=\"F1\" ChangeKey=\"CKG\"/></t:Folder></m:Folders>");
 			})) {
-				IrX inputs = new IrX();
+				OperationItem inputs = new OperationItem();
 				inputs.yh("operationname", "ewsUpdateFolder");
 				inputs.yh("FolderId", "F1");
-				IrX[] rows = Run(new ExchangeBaseOperation(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
+				OperationItem[] rows = Run(new ExchangeBaseOperation(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
 
 				Assert.Contains("<m:UpdateFolder", requests[1]);
 				Assert.Contains("<t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/>", requests[1]);
@@ -214,10 +214,10 @@ namespace Exchange.Tests {
 				}
 				return Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX inputs = new IrX();
+				OperationItem inputs = new OperationItem();
 				inputs.yh("name", "Bob");
 				inputs.yh("emailaddress", "bob@example.test");
-				IrX[] rows = Run(new OperationEWSAddAttendee(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
+				OperationItem[] rows = Run(new OperationEWSAddAttendee(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
 
 				string update = requests[requests.Count - 1];
 				Assert.Contains("<m:UpdateItem", update);

@@ -136,7 +136,7 @@ namespace ceo190K {
 		/// <summary>The marker for rows added after the table was built.</summary>
 		internal const int U = 1;
 		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
-		private readonly INb<IrX> rows = new INb<IrX>();
+		private readonly INb<OperationItem> rows = new INb<OperationItem>();
 
 		public CF(string[] records) {
 			for (int i = 0; i + Columns.Length <= records.Length; i += Columns.Length) {
@@ -151,14 +151,14 @@ namespace ceo190K {
 		}
 
 		internal void B(string[] record, int kind) {
-			IrX row = new IrX();
+			OperationItem row = new OperationItem();
 			for (int i = 0; i < Columns.Length && i < record.Length; i++) {
 				row.yc(Columns[i], record[i]);
 			}
 			rows.Add(row);
 		}
 
-		internal IrX Y(int index) {
+		internal OperationItem Y(int index) {
 			return rows[index];
 		}
 
@@ -166,7 +166,7 @@ namespace ceo190K {
 			rows.Sort((a, b) => string.Compare(a.nX("Name"), b.nX("Name"), StringComparison.OrdinalIgnoreCase));
 		}
 
-		internal INb<IrX> L() {
+		internal INb<OperationItem> L() {
 			return rows;
 		}
 	}

@@ -48,8 +48,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
-		private IrX GraphInput() {
-			IrX values = new IrX();
+		private OperationItem GraphInput() {
+			OperationItem values = new OperationItem();
 			if (Graph) {
 				values.yc("url", gIF.V(connection));
 			}
@@ -74,7 +74,7 @@ namespace ceo190K {
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
 				return new MetadataDataAccess(connection).ExecuteQuery(query, parameters, behavior);
 			}
-			IrX values = GraphInput();
+			OperationItem values = GraphInput();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
 				if (exec.GetColumns() != null) {
@@ -89,9 +89,9 @@ namespace ceo190K {
 						values.yc(p.GetName().TrimStart('@'), p.GetValueAsString());
 					}
 				}
-				IrX[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
+				OperationItem[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
 				List<ColumnInfo> columns = new List<ColumnInfo>();
-				foreach (IrX row in outputs) {
+				foreach (OperationItem row in outputs) {
 					foreach (string output in row.nO()) {
 						if (!columns.Exists(c => ItW.I(c.GetColumnName(), output))) {
 							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
@@ -125,10 +125,10 @@ namespace ceo190K {
 				case StatementType.DELETE: name = Graph ? "EXECUTEDELETE" : "DELETE"; break;
 				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
 			}
-			IrX[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
+			OperationItem[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
 			if (Graph && parser.GetSelect() != null) {
 				// A page that names the next one (rows@next) is followed by a run for that page.
-				List<IrX> all = new List<IrX>(rows);
+				List<OperationItem> all = new List<OperationItem>(rows);
 				for (string next = Next(rows); !AL.fM(next); next = Next(rows)) {
 					values.yc("rows@next", next);
 					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
@@ -150,14 +150,14 @@ namespace ceo190K {
 				return new ItemResultSet(columns.ToArray(), rows, -1, Data.awu);
 			}
 			int affected = 0;
-			foreach (IrX row in rows) {
+			foreach (OperationItem row in rows) {
 				affected += AL.tm(row.nX("@affectedrows"), 0);
 			}
-			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
 
 		/// <summary>The token of the page after the given rows (their last row's rows@next), or null.</summary>
-		private static string Next(IrX[] rows) {
+		private static string Next(OperationItem[] rows) {
 			return rows.Length == 0 ? null : rows[rows.Length - 1].nX("rows@next");
 		}
 
@@ -230,7 +230,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>"column = value" and, with SupportEnhancedSQL, "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>
-		private void Equalities(SqlExpression expression, IrX values) {
+		private void Equalities(SqlExpression expression, OperationItem values) {
 			SqlCondition condition = expression as SqlCondition;
 			if (condition != null) {
 				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
@@ -303,7 +303,7 @@ namespace ceo190K {
 			} finally {
 				statement.SetCriteria(where);
 			}
-			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
 
 		/// <summary>A condition AND-ed with the WHERE's AND-ed conditions on a name the table lacks (an input: ImpersonationUser, ItemChangeKey ...).</summary>
@@ -347,12 +347,12 @@ namespace ceo190K {
 	/// </summary>
 	internal sealed class ItemResultSet : IResultSet {
 		private readonly ColumnInfo[] columns;
-		private readonly IrX[] rows;
+		private readonly OperationItem[] rows;
 		private readonly int affected;
 		private readonly int count;
 		private int index = -1;
 
-		public ItemResultSet(ColumnInfo[] columns, IrX[] rows, int affected, int limit) {
+		public ItemResultSet(ColumnInfo[] columns, OperationItem[] rows, int affected, int limit) {
 			this.columns = columns;
 			this.rows = rows;
 			this.affected = affected;
@@ -370,7 +370,7 @@ namespace ceo190K {
 		public object GetValue(int colIndex) { return GetValue(colIndex, columns[colIndex].GetDataType()); }
 
 		public object GetValue(int colIndex, int dataType) {
-			IrX row = rows[index];
+			OperationItem row = rows[index];
 			string name = columns[colIndex].GetColumnName();
 			if (!row.Has(name) || (row.nX(name).Length == 0 && dataType != ColumnInfo.DATA_TYPE_VARCHAR)) {
 				return null;

@@ -87,13 +87,13 @@ namespace ceo190K {
 		/// Runs a procedure on this connection: its input holds the connection properties, its
 		/// context the connection and the parsed query; returns the rows it publishes.
 		/// </summary>
-		internal IrX[] RunProcedure(IOperation procedure, SqlParser query) {
-			return RunProcedure(procedure, query, new IrX());
+		internal OperationItem[] RunProcedure(IOperation procedure, SqlParser query) {
+			return RunProcedure(procedure, query, new OperationItem());
 		}
 
 		/// <summary>Runs a procedure with the given values among its inputs (after the connection properties).</summary>
-		internal IrX[] RunProcedure(IOperation procedure, SqlParser query, IrX values) {
-			IrX input = new IrX();
+		internal OperationItem[] RunProcedure(IOperation procedure, SqlParser query, OperationItem values) {
+			OperationItem input = new OperationItem();
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
@@ -102,10 +102,10 @@ namespace ceo190K {
 			context.Put("connection", this);
 			context.Put("query", query);
 			procedure.R(context);
-			IrX[] rows = context.Published();
+			OperationItem[] rows = context.Published();
 			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
 				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {
-				lastWrite = new Lq(query.GetStatement().GetTable(), new INb<IrX>(rows), null, query);
+				lastWrite = new Lq(query.GetStatement().GetTable(), new INb<OperationItem>(rows), null, query);
 			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
@@ -322,8 +322,8 @@ namespace ceo190K {
 		private TableInfo[] graphViews;
 		private readonly Dictionary<string, ColumnInfo[]> graphColumns = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
 
-		private IrX[] RunGraph(string procedure, string table) {
-			IrX values = new IrX();
+		private OperationItem[] RunGraph(string procedure, string table) {
+			OperationItem values = new OperationItem();
 			values.yc("url", gIF.V(this));
 			if (table != null) {
 				values.yc("tablename", table);
@@ -341,7 +341,7 @@ namespace ceo190K {
 		/// <summary>The tables or views a Graph procedure lists (TableName, Description and the other values as extra information).</summary>
 		private TableInfo[] GraphTables(string procedure, string type) {
 			List<TableInfo> found = new List<TableInfo>();
-			foreach (IrX row in RunGraph(procedure, null)) {
+			foreach (OperationItem row in RunGraph(procedure, null)) {
 				RequestParameters extra = new RequestParameters();
 				foreach (string name in row.nO()) {
 					if (name != "TableName" && name != "Description") {
@@ -360,7 +360,7 @@ namespace ceo190K {
 				return known;
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
-			foreach (IrX row in RunGraph("LISTCOLUMNS", table)) {
+			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
 				if (!AL.fM(row.nX("TableName")) && !ItW.I(row.nX("TableName"), table)) {
 					continue;
 				}

@@ -16,7 +16,7 @@ namespace ceo190K {
 		protected internal string c = "";
 		protected internal CP djh = new CP();
 		protected internal EwsRestrictionBuilder U;
-		protected internal IrX r;
+		protected internal OperationItem r;
 		protected internal IOH e = new IOH();
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
 		protected internal string[] P = new string[0];
@@ -77,13 +77,13 @@ namespace ceo190K {
 
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
 		protected internal string x(string table, string filter) {
-			IrX request = w.qJ();
+			OperationItem request = w.qJ();
 			AL.OW(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("select", "itemid");
 			request.yc("filter", filter ?? "");
 			List<string> ids = new List<string>();
-			foreach (IrX item in w.Ug(new FindItemOperation(), request)) {
+			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
 					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.fM(item.nX(name))) {
 						ids.Add(item.nX(name));
@@ -95,7 +95,7 @@ namespace ceo190K {
 
 		/// <summary>The change key of one item, read with GetItem.</summary>
 		protected internal string j(string table, string itemId) {
-			IrX request = w.qJ();
+			OperationItem request = w.qJ();
 			AL.OW(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("itemid", itemId);
@@ -104,7 +104,7 @@ namespace ceo190K {
 			request.yh("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
 			request.yh("fielduri#", "item:ItemId");
 			request.yh("fieldindex#", "");
-			foreach (IrX item in w.Ug(new GetItemOperation(), request)) {
+			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
 				if (!AL.fM(item.nX("ews:ChangeKey"))) {
 					return item.nX("ews:ChangeKey");
 				}
@@ -114,13 +114,13 @@ namespace ceo190K {
 
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
 		protected internal string GetFolderChangeKey(string table, string folderId) {
-			IrX request = w.qJ();
+			OperationItem request = w.qJ();
 			AL.OW(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("folderid", folderId);
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
-			foreach (IrX item in w.Ug(new GetFolderOperation(), request)) {
+			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
 				if (!AL.fM(item.nX("ews:FolderChangeKey"))) {
 					return item.nX("ews:FolderChangeKey");
 				}

@@ -82,8 +82,8 @@ namespace ceo190K {
 			}
 		}
 
-		public void Ut(IrX row) {
-			IrX output = dcy.qX();
+		public void Ut(OperationItem row) {
+			OperationItem output = dcy.qX();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk(row.nc());
@@ -165,12 +165,12 @@ namespace ceo190K {
 	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
 	internal class GraphGetOAuthAccessTokenProcedure : IOperation {
 		public void R(OperationContext context) {
-			IrX outputs = Outputs(context);
+			OperationItem outputs = Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
 		}
 
-		internal static IrX Outputs(OperationContext context) {
-			IrX outputs = new IrX();
+		internal static OperationItem Outputs(OperationContext context) {
+			OperationItem outputs = new OperationItem();
 			AL.OW(context.qa(), outputs, true);
 			if (AL.fM(outputs.nX("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
@@ -186,7 +186,7 @@ namespace ceo190K {
 	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
 	internal class GraphGetOAuthAuthorizationUrlProcedure : IOperation {
 		public void R(OperationContext context) {
-			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
+			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
 
@@ -198,7 +198,7 @@ namespace ceo190K {
 	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
 	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IOperation {
 		public void R(OperationContext context) {
-			IrX outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
+			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}
 

@@ -12,7 +12,7 @@ namespace ceo190K {
 	/// connection id (xf), form encoding (xe), and "Name=Value" settings (xT).
 	/// </summary>
 	internal class Ij {
-		internal readonly IrX settings;
+		internal readonly OperationItem settings;
 		internal string url = "";
 		internal string contentType = "";
 		internal string accept = "";
@@ -23,8 +23,8 @@ namespace ceo190K {
 		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		internal readonly IOj headers = new IOj();
 
-		public Ij(IrX settings) {
-			this.settings = settings ?? new IrX();
+		public Ij(OperationItem settings) {
+			this.settings = settings ?? new OperationItem();
 		}
 		public void lM(string value) { url = value ?? ""; }
 		public void xi(string value) { contentType = value ?? ""; }
@@ -165,7 +165,7 @@ namespace ceo190K {
 
 		/// <summary>The message an error body carries at the request's message paths (messagepath#, with codepath#), else the body.</summary>
 		private string Error(string text) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			if (s.ns("messagepath") == 0) {
 				return text;
 			}
@@ -329,7 +329,7 @@ namespace ceo190K {
 
 		/// <summary>Applies the authscheme of the settings: BASIC, DIGEST, NTLM, NEGOTIATE, OAUTH or NONE.</summary>
 		private void Authenticate(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string scheme = AL.tN(s.nX("authscheme"), "BASIC").ToUpperInvariant();
 			if (!AL.fM(settings.authorization)) {
 				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
@@ -361,7 +361,7 @@ namespace ceo190K {
 		/// accepted: "*" accepts any, else it is the SHA-1 thumbprint, the PEM text or a PEM file.
 		/// </summary>
 		private void Certificate(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string expected = AL.tN(s.nX("sslcert"), s.nX("sslservercert")).Trim();
 			if (AL.fM(expected)) {
 				return;
@@ -384,7 +384,7 @@ namespace ceo190K {
 		}
 
 		private void Proxy(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string server = s.nX("proxy_server");
 			if (AL.fM(server)) {
 				return;

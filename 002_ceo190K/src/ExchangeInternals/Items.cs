@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// One item: ordered name/value attributes, names compared without case. A name ending in '#'
 	/// adds the next indexed value (name#1, name#2, ...).
 	/// </summary>
-	internal class IrX {
+	internal class OperationItem {
 		private readonly List<string> names = new List<string>();
 		private readonly Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
@@ -77,7 +77,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Copies every attribute of another item (replacing those of the same name).</summary>
-		public void nR(IrX other) {
+		public void nR(OperationItem other) {
 			foreach (string name in other.nO()) {
 				yc(name, other.nX(name));
 			}
@@ -124,7 +124,7 @@ namespace ceo190K {
 
 	/// <summary>Receives each item an operation publishes.</summary>
 	internal interface IItemSink {
-		void Ut(IrX item);
+		void Ut(OperationItem item);
 	}
 
 	/// <summary>
@@ -133,18 +133,18 @@ namespace ceo190K {
 	/// to the sink given to ci, or are collected for Ug.
 	/// </summary>
 	internal class OperationContext {
-		private readonly IrX input;
+		private readonly OperationItem input;
 		private readonly IItemSink sink;
-		private readonly List<IrX> published = new List<IrX>();
+		private readonly List<OperationItem> published = new List<OperationItem>();
 		private readonly Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-		private IrX current;
+		private OperationItem current;
 
-		public OperationContext(IrX input) : this(input, null) { }
+		public OperationContext(OperationItem input) : this(input, null) { }
 
-		public OperationContext(IrX input, IItemSink sink) {
-			this.input = input ?? new IrX();
+		public OperationContext(OperationItem input, IItemSink sink) {
+			this.input = input ?? new OperationItem();
 			this.sink = sink;
-			this.current = new IrH();
+			this.current = new PublishedItem();
 		}
 
 		public string nU(string name) {
@@ -164,15 +164,15 @@ namespace ceo190K {
 		public string Un(string name, int index) {
 			return input.nX(name + "#" + (index + 1));
 		}
-		public IrX qa() {
+		public OperationItem qa() {
 			return input;
 		}
 		/// <summary>The output item being filled (qP publishes it).</summary>
-		public IrX qX() {
+		public OperationItem qX() {
 			return current;
 		}
-		public IrX qJ() {
-			return new IrX();
+		public OperationItem qJ() {
+			return new OperationItem();
 		}
 		public void Ul(string name, string value) {
 			current.yh(name, value);
@@ -193,8 +193,8 @@ namespace ceo190K {
 			current.ch(name, value, index);
 		}
 		public void qP() {
-			IrX item = current;
-			current = new IrH();
+			OperationItem item = current;
+			current = new PublishedItem();
 			if (sink != null) {
 				sink.Ut(item);
 			}
@@ -203,7 +203,7 @@ namespace ceo190K {
 			}
 		}
 		/// <summary>A context for a nested operation; it sees the same objects.</summary>
-		private OperationContext Child(IrX operationInput, IItemSink operationSink) {
+		private OperationContext Child(OperationItem operationInput, IItemSink operationSink) {
 			OperationContext child = new OperationContext(operationInput, operationSink);
 			foreach (KeyValuePair<string, object> entry in objects) {
 				child.objects[entry.Key] = entry.Value;
@@ -211,22 +211,22 @@ namespace ceo190K {
 			return child;
 		}
 		/// <summary>The items published so far when there is no sink.</summary>
-		public IrX[] Published() {
+		public OperationItem[] Published() {
 			return published.ToArray();
 		}
-		public void ci(IOperation operation, IrX operationInput, IItemSink operationSink) {
+		public void ci(IOperation operation, OperationItem operationInput, IItemSink operationSink) {
 			operation.R(Child(operationInput, operationSink));
 		}
 		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
-		public void Ud(IOperation operation, IrX operationInput) {
-			foreach (IrX item in Ug(operation, operationInput)) {
+		public void Ud(IOperation operation, OperationItem operationInput) {
+			foreach (OperationItem item in Ug(operation, operationInput)) {
 				foreach (string name in item.nO()) {
 					Ul(name, item.nX(name));
 				}
 				qP();
 			}
 		}
-		public IrX[] Ug(IOperation operation, IrX operationInput) {
+		public OperationItem[] Ug(IOperation operation, OperationItem operationInput) {
 			OperationContext child = Child(operationInput, null);
 			operation.R(child);
 			return child.Published();
@@ -234,18 +234,18 @@ namespace ceo190K {
 	}
 
 	/// <summary>A published item; D gives its response view.</summary>
-	internal class IrH : IrX {
-		public IrH() { }
+	internal class PublishedItem : OperationItem {
+		public PublishedItem() { }
 
 		/// <summary>An item holding the values a view shows (readOnly is kept by the caller's contract).</summary>
-		public IrH(IKq view, bool readOnly) {
+		public PublishedItem(ItemView view, bool readOnly) {
 			foreach (string name in view.Item.nO()) {
 				yc(name, view.Item.nX(name));
 			}
 		}
 
-		public IKq D() {
-			return new IKq(this);
+		public ItemView D() {
+			return new ItemView(this);
 		}
 	}
 
@@ -253,22 +253,22 @@ namespace ceo190K {
 	/// The response view of an item: Q reads a value, yc sets one, x counts the values of a name
 	/// (name or name#1..n), u lists the names that match a '*' pattern or else the values of a name.
 	/// </summary>
-	internal class IKq {
-		private readonly IrX item;
+	internal class ItemView {
+		private readonly OperationItem item;
 
-		public IKq(IrX item) {
+		public ItemView(OperationItem item) {
 			this.item = item;
 		}
 		/// <summary>A view of a positional row: each column of its index, under the prefix, with the value at its place.</summary>
-		public IKq(string prefix, IrP row) {
-			item = new IrX();
+		public ItemView(string prefix, IrP row) {
+			item = new OperationItem();
 			foreach (string name in row.Index.Keys()) {
 				int place = Convert.ToInt32(row.Index.p(name));
 				object value = place < row.Values.Count ? row.Values[place] : null;
 				item.yc(prefix + name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}
 		}
-		internal IrX Item {
+		internal OperationItem Item {
 			get { return item; }
 		}
 		public string Q(string name) {

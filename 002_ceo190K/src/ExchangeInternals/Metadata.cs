@@ -107,8 +107,8 @@ namespace ceo190K {
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
 	internal static class OY {
-		public static IrX G() {
-			return new IrX();
+		public static OperationItem G() {
+			return new OperationItem();
 		}
 	}
 
@@ -243,11 +243,11 @@ namespace ceo190K {
 	/// <summary>The last INSERT, UPDATE or DELETE of a connection: its table (N), result rows (u), batch (Q) and statement (D).</summary>
 	internal sealed class Lq {
 		private readonly SqlTable table;
-		private readonly INb<IrX> results;
+		private readonly INb<OperationItem> results;
 		private readonly string batch;
 		private readonly SqlParser parser;
 
-		public Lq(SqlTable table, INb<IrX> results, string batch, SqlParser parser) {
+		public Lq(SqlTable table, INb<OperationItem> results, string batch, SqlParser parser) {
 			this.table = table;
 			this.results = results;
 			this.batch = batch;
@@ -255,7 +255,7 @@ namespace ceo190K {
 		}
 
 		public SqlTable N() { return table; }
-		public INb<IrX> u() { return results; }
+		public INb<OperationItem> u() { return results; }
 		public string Q() { return batch; }
 		public SqlParser D() { return parser; }
 	}
@@ -431,7 +431,7 @@ namespace ceo190K {
 	internal sealed class qg : IResultSet {
 		private readonly ItemResultSet rows;
 
-		public qg(INb<IrX> rows, SqlQueryStatement statement, Nb connection, CP columns) {
+		public qg(INb<OperationItem> rows, SqlQueryStatement statement, Nb connection, CP columns) {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {

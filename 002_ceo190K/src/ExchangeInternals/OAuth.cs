@@ -21,7 +21,7 @@ namespace ceo190K {
 		/// Puts client_id and client_secret into the outputs: the connection's OAuthClientId and
 		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.
 		/// </summary>
-		internal static void z(IDataConnection connection, IrX outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
+		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
 			outputs.yc("client_id", AL.tN(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
 			outputs.yc("client_secret", AL.tN(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
 			if (AL.fM(outputs.nX("callbackurl")) && !AL.fM(defaultCallbackUrl)) {
@@ -36,7 +36,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class VzV : IOperation {
 		public void R(OperationContext context) {
-			IrX input = context.qa();
+			OperationItem input = context.qa();
 			string url = input.nX("OAuthAuthorizationUrl");
 			if (AL.fM(url)) {
 				throw gEt.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
@@ -75,7 +75,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class Vzb : IOperation {
 		public void R(OperationContext context) {
-			IrX input = context.qa();
+			OperationItem input = context.qa();
 			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {

@@ -70,7 +70,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
-		public static void TG(IrX row, SqlCollection<SqlColumn> columns) {
+		public static void TG(OperationItem row, SqlCollection<SqlColumn> columns) {
 			IOj places = row.nc();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {
@@ -170,19 +170,19 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static void I(IrX input) {
+		public static void I(OperationItem input) {
 			if (!AL.fM(input.nX("oauthaccesstoken"))) {
 				return;
 			}
 			if (!AL.fM(input.nX("OAuthRefreshToken")) && !AL.fM(input.nX("OAuthAccessTokenUrl"))) {
-				IrX grant = new IrX();
+				OperationItem grant = new OperationItem();
 				AL.OW(input, grant, true);
 				grant.yc("granttype", "REFRESH");
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));
 				OperationContext context = new OperationContext(grant);
 				new Vzb().R(context);
-				IrX[] token = context.Published();
+				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
 					input.yc("oauthaccesstoken", token[0].nX("OAuthAccessToken"));
 				}

@@ -39,7 +39,7 @@ namespace ceo190K {
 			return "<mirorel:info desc='Lists the entities in OData.'><input name='*' desc='There may be several inputs.' /><output name='TableName' desc='The name of the item.' /><output name='other:TableHref' desc='The URL to the item.' /><output name='other:TableKind' desc='The kind of item.' /></mirorel:info>";
 		}
 
-		public virtual void Ut(IrX row) {
+		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
 			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.tS(dataFormat, "AUTO"))) {
 				contentType = row.nX("contenttype");

@@ -13,7 +13,7 @@ namespace ceo190K {
 	/// </summary>
 	internal partial class ODataRequestBuilder {
 		protected internal OperationContext dcy = null;
-		protected internal IrX w = null;
+		protected internal OperationItem w = null;
 		protected internal Nb ddd = null;
 		protected internal string X = "";
 		protected internal bool dda = false;
@@ -33,7 +33,7 @@ namespace ceo190K {
 
 		protected internal void L(OperationContext context) {
 			dcy = context;
-			w = new IrX();
+			w = new OperationItem();
 			AL.OW(context.qa(), w, false);
 			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (Nb)context.nn("connection");
@@ -79,12 +79,12 @@ namespace ceo190K {
 			return AL.T(GetODataVersion(), 3, CultureInfo.InvariantCulture);
 		}
 
-		protected internal void S(IrX state) {
+		protected internal void S(OperationItem state) {
 			state.yh("odataversion", GetODataVersion());
 		}
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
-		protected internal void T(IrX state, TableInfo table) {
+		protected internal void T(OperationItem state, TableInfo table) {
 			string format = AL.tN(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
 			if (!AL.fM(format)) {
 				state.yh("format", format);
@@ -95,7 +95,7 @@ namespace ceo190K {
 		/// The key predicate of an entity: with id URLs the row's id; else href(key) or
 		/// href(name=key,...) of the key columns, their values from the row or the value given.
 		/// </summary>
-		protected internal virtual string l(INq<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, IrX row, string value) {
+		protected internal virtual string l(INq<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
 			ItP builder = new ItP();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
@@ -134,8 +134,8 @@ namespace ceo190K {
 		/// (aliases; on the last row, as the rows share their column places), the server's dates in
 		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
 		/// </summary>
-		protected internal virtual void i(IrX row, bool remap, INq<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, INq<string, string> extras, INb<string> dateTimeColumns) {
-			IrX output = dcy.qX();
+		protected internal virtual void i(OperationItem row, bool remap, INq<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, INq<string, string> extras, INb<string> dateTimeColumns) {
+			OperationItem output = dcy.qX();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk((IOj)row.nc());
@@ -256,7 +256,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The next page a response names in its headers (the request's header names and values, as name=value on the full URL).</summary>
-		public static string L(IrX request, IrX response) {
+		public static string L(OperationItem request, OperationItem response) {
 			ItP query = new ItP();
 			string url = "";
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
@@ -282,7 +282,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
-		public static void S(bool refresh, Nb connection, IrX response) {
+		public static void S(bool refresh, Nb connection, OperationItem response) {
 			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
 				return;
 			}

@@ -100,7 +100,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
-		public static void Oh(IrX input, string[] messagePaths, string[] codePaths) {
+		public static void Oh(OperationItem input, string[] messagePaths, string[] codePaths) {
 			if (input.ns("messagepath") > 0) {
 				return;
 			}
@@ -249,7 +249,7 @@ namespace ceo190K {
 		internal string body = "";
 
 		/// <summary>The OAuth settings of an input item.</summary>
-		public static gEO jk(IrX settings) {
+		public static gEO jk(OperationItem settings) {
 			gEO oauth = new gEO();
 			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
 			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
@@ -281,7 +281,7 @@ namespace ceo190K {
 	/// header for 1.0 (over the method, the URL, its query and a form body).
 	/// </summary>
 	internal static class gEF {
-		public static void I(IrX settings) {
+		public static void I(OperationItem settings) {
 			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
 				settings.yc("oauthaccesstoken", settings.nX("token"));
 			}

@@ -51,7 +51,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(IrX result) {
+		public void Ut(OperationItem result) {
 			if (!AL.fM(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
 			if (!AL.fM(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
 			context.Ul("@affectedrows", "1");
@@ -96,7 +96,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(IrX result) {
+		public void Ut(OperationItem result) {
 			context.Ul("@affectedrows", "1");
 			context.qP();
 		}

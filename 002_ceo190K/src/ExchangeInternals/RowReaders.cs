@@ -10,7 +10,7 @@ namespace ceo190K {
 
 	/// <summary>Takes the rows of a batch at once.</summary>
 	internal interface Vu {
-		void cF(INb<IrX> rows);
+		void cF(INb<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
@@ -225,7 +225,7 @@ namespace ceo190K {
 				while (values.u() < aik.o()) {
 					values.Add(null);
 				}
-				IrX published = settings.qX();
+				OperationItem published = settings.qX();
 				published.nv(true);
 				published.nk(aik);
 				published.nz(values);

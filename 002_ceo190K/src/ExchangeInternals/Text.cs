@@ -244,7 +244,7 @@ namespace ceo190K {
 			context.qa().yh("UsePlatformHTTPClient", "true");
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
-		public static void OW(IrX source, IrX target, bool overwrite) {
+		public static void OW(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
 				if (overwrite || fM(target.nX(name))) {
 					target.yc(name, source.nX(name));

@@ -27,7 +27,7 @@ namespace ceo190K {
 		private bool flatten;
 		private bool trim;
 		private bool allOccurrences;
-		private INb<IrX> rows = new INb<IrX>();
+		private INb<OperationItem> rows = new INb<OperationItem>();
 
 		public gg(OperationContext context) {
 			this.context = context;
@@ -52,18 +52,18 @@ namespace ceo190K {
 			flatten = flattenAll;
 		}
 
-		public INb<IrX> Y() {
+		public INb<OperationItem> Y() {
 			return rows;
 		}
 
 		/// <summary>Parses a response into items, one for each row element.</summary>
 		public void m(string xml) {
-			rows = new INb<IrX>();
+			rows = new INb<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
 			string path = AL.fM(repeatPath) ? rowPath : repeatPath;
 			foreach (XmlElement row in Select(document, path)) {
-				IrX item = new IrX();
+				OperationItem item = new OperationItem();
 				if (mappings != null) {
 					Map(document, row, mappings, item, 0);
 				}
@@ -78,7 +78,7 @@ namespace ceo190K {
 
 		/// <summary>Publishes each item to the context.</summary>
 		public void I() {
-			foreach (IrX row in rows) {
+			foreach (OperationItem row in rows) {
 				foreach (string name in row.nO()) {
 					context.Ul(name, row.nX(name));
 				}
@@ -93,7 +93,7 @@ namespace ceo190K {
 			return prefix + ":" + name;
 		}
 
-		private void Map(XmlDocument document, XmlElement row, IOj fields, IrX item, int kind) {
+		private void Map(XmlDocument document, XmlElement row, IOj fields, OperationItem item, int kind) {
 			foreach (DictionaryEntry entry in fields) {
 				string path = (string)entry.Key;
 				string name = Name(Convert.ToString(entry.Value, CultureInfo.InvariantCulture));
@@ -114,7 +114,7 @@ namespace ceo190K {
 			}
 		}
 
-		private void Set(IrX item, string name, List<string> values) {
+		private void Set(OperationItem item, string name, List<string> values) {
 			if (values.Count == 0) {
 				return;
 			}
@@ -127,7 +127,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Each element below the row becomes an attribute, nested names joined by '_'.</summary>
-		private void Flatten(XmlElement element, string path, IrX item) {
+		private void Flatten(XmlElement element, string path, OperationItem item) {
 			Dictionary<string, int> seen = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
 			foreach (XmlNode child in element.ChildNodes) {
 				XmlElement childElement = child as XmlElement;

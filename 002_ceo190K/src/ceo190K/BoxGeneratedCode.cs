@@ -104,7 +104,7 @@ namespace ceo190K {
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
                         outputs.m(response);
-                        INb<IrX> rows = outputs.Y();
+                        INb<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
                         throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
@@ -120,7 +120,7 @@ namespace ceo190K {
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
-                        INb<IrX> faultRows = outputs.Y();
+                        INb<OperationItem> faultRows = outputs.Y();
                         ex = new bA("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
                     }
 
@@ -560,12 +560,12 @@ namespace ceo190K {
 
         public string w;
 
-        public void r(OperationContext inputs, IrX outputs)
+        public void r(OperationContext inputs, OperationItem outputs)
         {
             K(inputs, outputs, new VzV());
         }
 
-        public void L(OperationContext inputs, IrX outputs)
+        public void L(OperationContext inputs, OperationItem outputs)
         {
             K(inputs, outputs, new Vzb());
         }
@@ -573,7 +573,7 @@ namespace ceo190K {
         /// <summary>
         /// Connection properties override the defaults only when they are non-empty.
         /// </summary>
-        protected internal virtual void Fn(OperationContext inputs, IrX outputs)
+        protected internal virtual void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
@@ -612,7 +612,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual void Fl(OperationContext inputs, IrX outputs)
+        protected internal virtual void Fl(OperationContext inputs, OperationItem outputs)
         {
             // The OAuth version is written under both "version" and "oauthversion".
             outputs.yh("version", O);
@@ -631,7 +631,7 @@ namespace ceo190K {
         /// (which sets the client id and secret), and only then is a granttype input allowed to
         /// override the grant.
         /// </summary>
-        protected internal void K(OperationContext inputs, IrX outputs, IOperation authorizer)
+        protected internal void K(OperationContext inputs, OperationItem outputs, IOperation authorizer)
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
@@ -744,7 +744,7 @@ namespace ceo190K {
         /// Version 2.0 endpoints take a scope from the outputs. Any other version takes the
         /// resource passed in.
         /// </summary>
-        public ggL(string resource, IrX outputs) {
+        public ggL(string resource, OperationItem outputs) {
             endpointVersion = outputs.nX("oauthendpointversion");
             base.O = "2.0";
             SetEndpointUrls();
@@ -759,19 +759,19 @@ namespace ceo190K {
         /// <summary>
         /// Admin consent forces the CODE grant and the admin-consent authorization URL.
         /// </summary>
-        public void Q(OperationContext inputs, IrX outputs) {
+        public void Q(OperationContext inputs, OperationItem outputs) {
             adminConsent = true;
             F = "CODE";
             K(inputs, outputs, new Vzb());
         }
         
-        public static void K(IrX outputs)
+        public static void K(OperationItem outputs)
         {
             outputs.yq("errormessagepath", "/json/error_description");
             outputs.yq("errorcodepath", "/json/error_codes");
         }
 
-        protected internal override void Fn(OperationContext inputs, IrX outputs)
+        protected internal override void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
@@ -800,7 +800,7 @@ namespace ceo190K {
             base.Fn(inputs, outputs);
         }
 
-        protected internal override void Fl(OperationContext inputs, IrX outputs)
+        protected internal override void Fl(OperationContext inputs, OperationItem outputs)
         {
             // A resource takes precedence, so a scope is sent only when no resource is set.
             if (!AL.fM(a))

@@ -10,7 +10,7 @@ namespace ceo190K {
 			string folderName, parentFolderName, parentFolderId, parentFolderXml, serverVersion;
 			IN request;
 			string response, contentType;
-			INb < IrX > records;
+			INb < OperationItem > records;
 			string folderIdPath;
 			bool flag = !AL.x();
 			if ( !flag ) {
@@ -215,7 +215,7 @@ namespace ceo190K {
 			string folderName, folderId, folderXml, serverVersion;
 			IN request;
 			string response, contentType, itemIdPath;
-			INb < IrX > records;
+			INb < OperationItem > records;
 			bool flag = !AL.x();
 			if ( !flag ) {
 				AL.mz( O, null );
@@ -486,7 +486,7 @@ namespace ceo190K {
 			string deleteType, folderName, folderId, serverVersion, contentType;
 			IN request;
 			string response;
-			INb < IrX > records;
+			INb < OperationItem > records;
 			bool flag = !AL.x();
 			if ( !flag ) {
 				AL.mz( input, null );

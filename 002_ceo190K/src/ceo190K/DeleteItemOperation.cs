@@ -58,7 +58,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                         parser.m(response);
-                        INb<IrX> errors = parser.Y();
+                        INb<OperationItem> errors = parser.Y();
                         throw new bA("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
@@ -78,7 +78,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
-                        INb<IrX> faults = parser.Y();
+                        INb<OperationItem> faults = parser.Y();
                         ex = new bA("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
                     throw new Ab(ex);

@@ -22,7 +22,7 @@ namespace ceo190K
         /// </summary>
         public void H()
         {
-            IrX webDataBaseProperties = O.qa();
+            OperationItem webDataBaseProperties = O.qa();
             this.m = new Ij(webDataBaseProperties);
             if (AL.tS(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
             {

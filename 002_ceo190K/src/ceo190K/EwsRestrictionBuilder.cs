@@ -256,7 +256,7 @@ namespace ceo190K
 			return result;
 		}
 
-		public string B(IrX restriction)
+		public string B(OperationItem restriction)
 		{
 			ItP tP = new ItP();
 			this.hasCalendarStart = false;
@@ -428,7 +428,7 @@ namespace ceo190K
 			return result;
 		}
 
-		private bool BuildRestriction(SqlExpression condition, ItP output, IrX restriction)
+		private bool BuildRestriction(SqlExpression condition, ItP output, OperationItem restriction)
 		{
 			bool result = false;
 			if (condition is SqlCondition)
@@ -436,7 +436,7 @@ namespace ceo190K
 				SqlCondition sqlCondition = (SqlCondition)condition;
 				// With SupportEnhancedSQL, only the sides of an AND bound the calendar view and an OR of a side left out is not sent (the rest of the query applies it).
 				bool and = !this.enhancedSql || sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
-				IrX view = and ? restriction : null;
+				OperationItem view = and ? restriction : null;
 				ItP tP = new ItP();
 				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, view);
 				ItP tP2 = new ItP();

@@ -127,7 +127,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		pageSize=0;
 		bool NextPageAlreadySpecified=false;
     
-		IrX referenceschema=context.qJ();
+		OperationItem referenceschema=context.qJ();
 		referenceschema.yh("query:table", base.c); 
 		referenceschema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
@@ -367,7 +367,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	/// If the type element is RecurringMaster, the value is replaced with the fixed recurring
 	/// value "true"; otherwise the value passed in is kept.
 	/// </summary>
-	private string ResolveRecurringValue(int index,IKq response,string prefix,string value){
+	private string ResolveRecurringValue(int index,ItemView response,string prefix,string value){
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
 		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
@@ -386,7 +386,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string totalInView="";
     string includesLast="";
     for(int index=0;index<e.u() && !done;index++){
-      IKq response=(IKq)e.B(index);
+      ItemView response=(ItemView)e.B(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
       if(!AL.fM(response.Q("TotalItemsInView"))){
       
@@ -449,7 +449,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string totalInView="";
 	    string includesLast="";
 		for(int index=0;index<e.u() && !done;index++){
-	      IKq response=((IKq)e.B(index));
+	      ItemView response=((ItemView)e.B(index));
 	      if(!AL.fM(response.Q("TotalItemsInView"))){
 	      
 	        pagingOffset=response.Q("IndexedPagingOffset");
@@ -496,7 +496,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// a collection that is supposed to infer a new table returns an empty key so it is not parsed again.
   /// </summary>
  
- 	private string BuildIndexKey(string name,IKq response,IOH names){
+ 	private string BuildIndexKey(string name,ItemView response,IOH names){
     string key;
     // This branch handles a collection marker whose value names a known column. A trailing digit
     // in the value becomes a zero-based index, so "...3" gives "[2]".
@@ -539,7 +539,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return key;
   }
   
-  private string GetIndexedValue(string name,IKq response){
+  private string GetIndexedValue(string name,ItemView response){
     if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
       name=name.Replace("@key","");    
       int index=0;
@@ -555,7 +555,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   
 	}
   
-  private string ResolveColumnName(string name,string key,IKq response){
+  private string ResolveColumnName(string name,string key,ItemView response){
     if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
       return response.Q(name);
     }else{
@@ -574,10 +574,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// creates an operation to get all matching itemids and concatenates them to build a complex searchitemsidentifier
   /// </summary>
   private string FindItemIds(){
-    IrX request=context.qJ();
+    OperationItem request=context.qJ();
     AL.OW(r, request,false);//we must specify a selection list
     request.yh("select", "itemid");
-		IrX[] results=context.Ug(new FindItemOperation(),request);
+		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
     totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
     includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);
@@ -599,7 +599,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           break;
          }
       }
-      foreach(IrX result in results){
+      foreach(OperationItem result in results){
         if(AL.fM(result.nX(idColumn)) || (limited && remaining--<=0)){
           continue;
         }
@@ -630,8 +630,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return description;
   }
 
-  public void Ut(IrX result){
-    IKq response=((IrH)result).D();//we need to serialise to a reponses object
+  public void Ut(OperationItem result){
+    ItemView response=((PublishedItem)result).D();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.
     if(!base.c.ToLower().Equals("folders")||response.u("ews:*").u()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!

@@ -30,7 +30,7 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     return info;
   }
 
-  public void Ut(IrX result){
+  public void Ut(OperationItem result){
   }
   
 }

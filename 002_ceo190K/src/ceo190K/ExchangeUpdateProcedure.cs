@@ -11,7 +11,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   public void R(OperationContext connection){
     context=connection;
     B(context,true);
-		IrX referenceSchema=context.qJ();
+		OperationItem referenceSchema=context.qJ();
 		referenceSchema.yh("query:table", base.c); 
 		referenceSchema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
@@ -72,7 +72,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return description;
   }
 
-  public void Ut(IrX result){
+  public void Ut(OperationItem result){
     if (!AL.fM(result.nX("ResponseCode"))) context.Ul(("ResponseCode"), result.nX("ResponseCode"));
     if (!AL.fM(result.nX("MessageText"))) context.Ul(("MessageText"), result.nX("MessageText"));
     if (!AL.fM(result.nX("ItemId"))) context.Ul(("ItemId"), result.nX("ItemId"));

@@ -70,7 +70,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, ResponseMessagePath, false);
                         parser.m(response);
-                        INb<IrX> errors = parser.Y();
+                        INb<OperationItem> errors = parser.Y();
                         throw new bA("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
@@ -119,7 +119,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
-                        INb<IrX> faults = parser.Y();
+                        INb<OperationItem> faults = parser.Y();
                         ex = new bA("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
                     throw new Ab(ex);

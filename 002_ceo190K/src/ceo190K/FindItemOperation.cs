@@ -122,7 +122,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
@@ -154,7 +154,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					ex = new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new Ab(ex);

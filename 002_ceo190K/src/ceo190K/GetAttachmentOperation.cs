@@ -78,7 +78,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
@@ -139,7 +139,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					ex = new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new Ab(ex);

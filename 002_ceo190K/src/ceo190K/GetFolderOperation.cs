@@ -63,7 +63,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, ResponsePath, false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				
@@ -105,7 +105,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<IrX> rows = parser.Y();
+					INb<OperationItem> rows = parser.Y();
 					ex = new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new Ab(ex);

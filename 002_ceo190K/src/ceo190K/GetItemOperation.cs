@@ -188,7 +188,7 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
-               INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
                throw new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
 
             }
@@ -320,7 +320,7 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);
-               INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
                e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
             throw new Ab(e);

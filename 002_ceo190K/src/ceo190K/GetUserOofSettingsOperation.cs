@@ -78,10 +78,10 @@ namespace ceo190K
                     // different elements.
                     writer.P(fieldXPathsByXPath, "/", false);
                     writer.m(responseString);
-                    INb<IrX> errorNodes = writer.Y() as INb<IrX>;
+                    INb<OperationItem> errorNodes = writer.Y() as INb<OperationItem>;
                     string errorString = "ExchangeError [<code>]";
                     string faultString = "";
-                    IrX errorNode = errorNodes.FP(0);
+                    OperationItem errorNode = errorNodes.FP(0);
 
                     // check for Envelope/Body/Fault errors...
                     if (!AL.fM(errorNode.nX("FaultCode")))
@@ -123,7 +123,7 @@ namespace ceo190K
                     writer.o("");
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
-                    INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+                    INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
                     e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
                 }
                 throw new Ab(e);

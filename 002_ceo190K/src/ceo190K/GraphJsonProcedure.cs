@@ -35,7 +35,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   }
   
   public virtual void E(){
-    IrX input=w;
+    OperationItem input=w;
   	AL.Oh(input, ODataErrorPaths.r, ODataErrorPaths.g);
 
     Ij request = new Ij(input);

@@ -359,7 +359,7 @@ namespace ceo190K {
 
 		private void SendObjects() {
 			while (ame.u()) {
-				IrX row = amm.qX();
+				OperationItem row = amm.qX();
 				row.nv(true);
 				row.nz(ame.S());
 				row.nk(ame.o());
@@ -371,7 +371,7 @@ namespace ceo190K {
 		private void SendRows() {
 			if (amj) {
 				while (amf.u()) {
-					IrX row = amm.qX();
+					OperationItem row = amm.qX();
 					row.nv(true);
 					row.nz(amf.S());
 					// Ordinal mapping lists each identified column at its position, then adds

@@ -337,7 +337,7 @@ namespace ceo190K {
 			condition = PK.T(maxRows);
 			if (condition)
 			{
-				qg emptyResult = new qg(new INb<IrX>(), select, this.dataConnection, null);
+				qg emptyResult = new qg(new INb<OperationItem>(), select, this.dataConnection, null);
 				return emptyResult;
 			}
 			string columnName = null;
@@ -386,7 +386,7 @@ namespace ceo190K {
 			}
 
 			object criteriaValue = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
-			INb<IrX> rows = null;
+			INb<OperationItem> rows = null;
 			// A WHERE clause that evaluates to null or false skips every branch, so rows stays
 			// null and an empty result is returned below. A query with no WHERE clause always
 			// fetches.
@@ -536,7 +536,7 @@ namespace ceo190K {
 																	INb<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.B(); index++)
 																	{
-																		IrX property = properties.Y(index);
+																		OperationItem property = properties.Y(index);
 																		string name = AL.Md(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
@@ -658,11 +658,11 @@ namespace ceo190K {
 
 			// Rows is null when the criteria ruled everything out or the table name matched no
 			// branch; either way the caller gets an empty result, not an error.
-			qg result = new qg(rows ?? new INb<IrX>(), select, this.dataConnection, null);
+			qg result = new qg(rows ?? new INb<OperationItem>(), select, this.dataConnection, null);
 			return result;
 		}
 
-		private INb<IrX> GetCatalogRows(INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetCatalogRows(INb<ExtraColumn> extraColumns)
 		{
 			EvdeFen.Sql.CatalogInfo[] catalogs = null;
 			try
@@ -674,13 +674,13 @@ namespace ceo190K {
 				throw new bA("GetSchemas", AL.QK(ex), ex);
 			}
 
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			bool condition = catalogs != null;
 			if (condition)
 			{
 				foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
 				{
-					IrX row = OY.G();
+					OperationItem row = OY.G();
 					row.yh("CatalogName", catalog.GetCatalogName());
 					condition = extraColumns != null;
 					if (condition)
@@ -693,11 +693,11 @@ namespace ceo190K {
 					rows.Add(row);
 				}
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetSchemaRows(string catalogName)
+		private INb<OperationItem> GetSchemaRows(string catalogName)
 		{
 			EvdeFen.Sql.SchemaInfo[] schemas = null;
 			try
@@ -709,23 +709,23 @@ namespace ceo190K {
 				throw new bA("GetCatalogs", AL.QK(ex), ex);
 			}
 
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			bool condition = schemas != null;
 			if (condition)
 			{
 				foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
 				{
-					IrX row = OY.G();
+					OperationItem row = OY.G();
 					row.yh("CatalogName", schema.GetCatalogName());
 					row.yh("SchemaName", schema.GetSchemaName());
 					rows.Add(row);
 				}
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetTableRows(string catalog, string schema, string table, string[] tableTypes, INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, INb<ExtraColumn> extraColumns)
 		{
 			Pr options = new Pr();
 			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
@@ -763,10 +763,10 @@ namespace ceo190K {
 			{
 				tables.j(5, this.tablePattern, "TableName");
 			}
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -783,22 +783,22 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetIdentityRows()
+		private INb<OperationItem> GetIdentityRows()
 		{
 			// Describes the outcome of the last write. With no stored result, the table is empty.
 			Lq lastResult = this.dataConnection.ii();
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			bool condition = lastResult != null;
 			if (condition)
 			{
 				// This holds the first key column of the written table, or an empty string when
 				// there is none.
 				string keyColumn = f(lastResult.N(), this.dataConnection);
-				INb<IrX> entries = lastResult.u();
+				INb<OperationItem> entries = lastResult.u();
 				string batch = lastResult.Q();
 				EvdeFen.Sql.SqlParser statement = lastResult.D();
 				string operation = "UNKNOWN";
@@ -840,9 +840,9 @@ namespace ceo190K {
 				condition = entries != null;
 				if (condition)
 				{
-					foreach (IrX entry in entries)
+					foreach (OperationItem entry in entries)
 					{
-						IrX row = OY.G();
+						OperationItem row = OY.G();
 						// Without a key column, the entry's own Id field is read.
 						row.yh("Id", entry.nX(AL.fM(keyColumn) ? "Id" : keyColumn));
 						row.yh("Batch", batch);
@@ -890,7 +890,7 @@ namespace ceo190K {
 						int keyIndex = AL.fM(keyColumn) ? -1 : metadata.u(keyColumn, null);
 						while (resultSet.Next())
 						{
-							IrX row = OY.G();
+							OperationItem row = OY.G();
 							condition = keyIndex > -1;
 							if (condition)
 							{
@@ -927,15 +927,15 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetIndexRows(string catalog, string schema, string table)
+		private INb<OperationItem> GetIndexRows(string catalog, string schema, string table)
 		{
 			YF indexes = null;
 			indexes = this.dataConnection.mg(catalog, schema, table);
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -949,7 +949,7 @@ namespace ceo190K {
 			for (int i = 0; i < indexes.B(); i++)
 			{
 				EvdeFen.Sql.IndexInfo info = indexes.u(i);
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
 				row.yh("TableName", info.GetTableName());
@@ -962,14 +962,14 @@ namespace ceo190K {
 				row.yh("Ordinal_Position", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetViewRows(string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetViewRows(string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
 		{
 			tV views = this.dataConnection.r(catalog, schema, table);
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -982,7 +982,7 @@ namespace ceo190K {
 			}
 			for (int i = 0; i < views.B(); i++)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				EvdeFen.Sql.TableInfo info = views.j(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1000,11 +1000,11 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetTablesViewsRows(string catalog, string schema, string table)
+		private INb<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
 			tV tables = this.dataConnection.g(catalog, schema, table, false);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1022,7 +1022,7 @@ namespace ceo190K {
 			{
 				tables.G();
 			}
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
 				// tablesViewsColumnIndex is only set inside GetTablesViewsMetadata. ExecuteQuery
@@ -1076,14 +1076,14 @@ namespace ceo190K {
 				// That order is six fixed columns, then every customTables extra, then every
 				// customViews extra. With 2 table extras and 1 view extra, each row carries 9
 				// values.
-				IrX row = new IrH(new IKq("", new IrP(false, tablesViewsColumnIndex, values, null)), true);
+				OperationItem row = new PublishedItem(new ItemView("", new IrP(false, tablesViewsColumnIndex, values, null)), true);
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
 		{
 			CP columns = new CP();
 			bool condition = mode >= 2;
@@ -1138,10 +1138,10 @@ namespace ceo190K {
 			}
 			string pseudoColumnsProperty = this.dataConnection.GetConnectionProperty("PseudoColumns");
 			INb<KX> pseudoColumns = KC.C(pseudoColumnsProperty, table);
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			for (int i = 0; i < columns.B(); i++)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				EvdeFen.Sql.ColumnInfo info = columns.N(i);
 				bool isPseudoColumn = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
 				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
@@ -1257,16 +1257,16 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
 		{
 			bool condition = keyType == 4;
 			if (condition)
 			{
-				INb<IrX> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
+				INb<OperationItem> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
 				return result;
 			}
 			else
@@ -1274,20 +1274,20 @@ namespace ceo190K {
 				condition = keyType == 3;
 				if (condition)
 				{
-					INb<IrX> result = this.GetPrimaryKeyRows(catalog, schema, table);
+					INb<OperationItem> result = this.GetPrimaryKeyRows(catalog, schema, table);
 					return result;
 				}
 				else
 				{
 					// Primary-key rows come first and foreign-key rows are appended after them.
-					INb<IrX> rows = this.GetPrimaryKeyRows(catalog, schema, table);
+					INb<OperationItem> rows = this.GetPrimaryKeyRows(catalog, schema, table);
 					rows.N(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
 					return rows;
 				}
 			}
 		}
 
-		private INb<IrX> GetPrimaryKeyRows(string catalog, string schema, string table)
+		private INb<OperationItem> GetPrimaryKeyRows(string catalog, string schema, string table)
 		{
 			CP columns = this.dataConnection.mv(catalog, schema, table);
 			CP keyColumns = new CP();
@@ -1301,11 +1301,11 @@ namespace ceo190K {
 					keyColumns.E(info);
 				}
 			}
-			INb<IrX> result = ToPrimaryKeyRows(keyColumns.A());
+			INb<OperationItem> result = ToPrimaryKeyRows(keyColumns.A());
 			return result;
 		}
 
-		private INb<IrX> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private INb<OperationItem> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
 		{
 			EvdeFen.Sql.ForeignKeyInfo[] foreignKeys = new EvdeFen.Sql.ForeignKeyInfo[0];
 			bool condition = keyType == 6;
@@ -1337,7 +1337,7 @@ namespace ceo190K {
 			}
 		}
 
-		private INb<IrX> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
+		private INb<OperationItem> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
 		{
 			Or procedures = this.dataConnection.a(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
@@ -1357,10 +1357,10 @@ namespace ceo190K {
 			{
 				procedures.j(5, procedureType, "ProcedureType");
 			}
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			for (int i = 0; i < procedures.B(); i++)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				EvdeFen.Sql.SpInfo info = procedures.Q(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1369,11 +1369,11 @@ namespace ceo190K {
 				row.yh("ProcedureType", info.GetProcedureType());
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
+		private INb<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
 			Oq procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1398,10 +1398,10 @@ namespace ceo190K {
 			{
 				procedureParameters.j(5, parameterName, "ColumnName");
 			}
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			for (int i = 0; i < procedureParameters.B(); i++)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				EvdeFen.Sql.SpParameterInfo info = procedureParameters.x(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1421,25 +1421,25 @@ namespace ceo190K {
 				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetQueryStatsRows(string connectionId, string id)
+		private INb<OperationItem> GetQueryStatsRows(string connectionId, string id)
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			OI[] stats = OE.r(connectionId, id);
 			foreach (OI entry in stats)
 			{
 				rows.Add(ToQueryStatsRow(entry));
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> GetSyncStatusRows(string query)
+		private INb<OperationItem> GetSyncStatusRows(string query)
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			EvdeFen.Sql.SqlReplicateStatement replicate = null;
 			// With no Query criterion, replicate stays null and the status for all replications is
 			// listed.
@@ -1452,7 +1452,7 @@ namespace ceo190K {
 			status.I(replicate);
 			while (status.Q())
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				row.yh("ReplicateId", status.K());
 				row.yh("Query", status.C());
 				row.yh("Source", status.L());
@@ -1483,13 +1483,13 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private static IrX ToQueryStatsRow(OI stats)
+		private static OperationItem ToQueryStatsRow(OI stats)
 		{
-			IrX row = OY.G();
+			OperationItem row = OY.G();
 			row.yh("Id", stats.P);
 			row.yh("ConnectionId", stats.x);
 			row.yh("Sql", stats.l);
@@ -1497,7 +1497,7 @@ namespace ceo190K {
 			// A missing start time is written as null.
 			row.yh("StartTime", stats.A == null ? null : stats.A.yj("yyyy-MM-dd HH:mm:ss"));
 			row.yh("AffectedRows", string.Concat(stats.bgj));
-			IrX result = row;
+			OperationItem result = row;
 			return result;
 		}
 
@@ -2069,12 +2069,12 @@ namespace ceo190K {
 			}
 		}
 
-		private INb<IrX> ToForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignKeys, string foreignKeyType)
+		private INb<OperationItem> ToForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignKeys, string foreignKeyType)
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				row.yh("CatalogName", foreignKey.GetFkCatalogName());
 				row.yh("SchemaName", foreignKey.GetFkSchemaName());
 				row.yh("TableName", foreignKey.GetFkTableName());
@@ -2094,16 +2094,16 @@ namespace ceo190K {
 				row.yh("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private static INb<IrX> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
+		private static INb<OperationItem> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)
 			{
-				IrX row = OY.G();
+				OperationItem row = OY.G();
 				row.yh("CatalogName", column.GetCatalogName());
 				row.yh("SchemaName", column.GetSchemaName());
 				row.yh("TableName", column.GetTableName());
@@ -2118,7 +2118,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
@@ -2126,10 +2126,10 @@ namespace ceo190K {
 		/// Only LIKE and = are handled, and any other operator matches nothing. Rows whose cell is
 		/// null are always dropped.
 		/// </summary>
-		private static INb<IrX> FilterRows(string columnName, string op, string value, INb<IrX> rows)
+		private static INb<OperationItem> FilterRows(string columnName, string op, string value, INb<OperationItem> rows)
 		{
-			INb<IrX> filtered = new INb<IrX>();
-			foreach (IrX row in rows)
+			INb<OperationItem> filtered = new INb<OperationItem>();
+			foreach (OperationItem row in rows)
 			{
 				string cell = row.nX(columnName);
 				bool condition = cell != null;
@@ -2156,13 +2156,13 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<IrX> result = filtered;
+			INb<OperationItem> result = filtered;
 			return result;
 		}
 
-		private INb<IrX> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, Nb connection)
+		private INb<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, Nb connection)
 		{
-			INb<IrX> rows = this.BuildSqlInfoRows(connection);
+			INb<OperationItem> rows = this.BuildSqlInfoRows(connection);
 			// Only a single column-to-value comparison is applied. Any other WHERE shape returns
 			// all rows unfiltered.
 			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
@@ -2174,7 +2174,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						INb<IrX> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						INb<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 						return filtered;
 					}
 					catch (System.Exception ex)
@@ -2187,9 +2187,9 @@ namespace ceo190K {
 			return rows;
 		}
 
-		private static INb<IrX> GetOptionRows(EvdeFen.Sql.SqlConditionNode criteria)
+		private static INb<OperationItem> GetOptionRows(EvdeFen.Sql.SqlConditionNode criteria)
 		{
-			INb<IrX> rows = BuildOptionRows();
+			INb<OperationItem> rows = BuildOptionRows();
 			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
 			if (condition)
 			{
@@ -2199,7 +2199,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						INb<IrX> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						INb<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 						return filtered;
 					}
 					catch (System.Exception ex)
@@ -2212,10 +2212,10 @@ namespace ceo190K {
 			return rows;
 		}
 
-		private INb<IrX> GetInformationRows()
+		private INb<OperationItem> GetInformationRows()
 		{
-			INb<IrX> rows = new INb<IrX>();
-			IrX row = OY.G();
+			INb<OperationItem> rows = new INb<OperationItem>();
+			OperationItem row = OY.G();
 			row.yh("Product", bEd.T("Product"));
 			row.yh("Version", bEd.T("Version"));
 			row.yh("Datasource", bEd.T("Datasource"));
@@ -2227,13 +2227,13 @@ namespace ceo190K {
 			row.yh("DataSyncVersion", bEd.T("DataSyncVersion"));
 			row.yh("DataSyncCategory", bEd.T("DataSyncCategory"));
 			rows.Add(row);
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<IrX> BuildSqlInfoRows(Nb connection)
+		private INb<OperationItem> BuildSqlInfoRows(Nb connection)
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			string aggregateFunctions = "";
 			// Each capability row reads the connection's own flags, so results differ per
 			// connection.
@@ -2344,13 +2344,13 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
 			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
-		private static INb<IrX> BuildOptionRows()
+		private static INb<OperationItem> BuildOptionRows()
 		{
-			INb<IrX> rows = new INb<IrX>();
+			INb<OperationItem> rows = new INb<OperationItem>();
 			// Only string, bool and int values are listed, plus string arrays joined by a comma.
 			// Other types and unset options are skipped.
 			System.Array options = System.Enum.GetValues(typeof(EvdeFen.Sql.DbOptions));
@@ -2391,7 +2391,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<IrX> result = rows;
+			INb<OperationItem> result = rows;
 			return result;
 		}
 
@@ -2507,21 +2507,21 @@ namespace ceo190K {
 			}
 		}
 
-		private static IrX SqlInfoRow(string name, string value)
+		private static OperationItem SqlInfoRow(string name, string value)
 		{
-			IrX row = OY.G();
+			OperationItem row = OY.G();
 			row.yh("NAME", name);
 			row.yh("VALUE", value);
-			IrX result = row;
+			OperationItem result = row;
 			return result;
 		}
 
-		private static IrX OptionRow(string name, string value)
+		private static OperationItem OptionRow(string name, string value)
 		{
-			IrX row = OY.G();
+			OperationItem row = OY.G();
 			row.yh("Name", name);
 			row.yh("Value", value);
-			IrX result = row;
+			OperationItem result = row;
 			return result;
 		}
 

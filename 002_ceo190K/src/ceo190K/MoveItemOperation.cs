@@ -139,7 +139,7 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
-               INb<IrX> responseCodeErrorCnodes = writer.Y() as INb<IrX>;
+               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
                e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
             throw new Ab(e);
@@ -162,7 +162,7 @@ namespace ceo190K
       {
          string FolderID = "";
 
-            IrX a = mirorelBox.qJ();
+            OperationItem a = mirorelBox.qJ();
             AL.OW(mirorelBox.qa(), a, false);
                a.yh("foldername", a.nX("folderdisplayname"));
          a.yh("select", "DisplayName,FolderId");
@@ -179,7 +179,7 @@ namespace ceo190K
             // or markup in the name stay part of the value.
             a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.nX("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
-            IrX[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
+            OperationItem[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
 
             for (int i = 0; i < processXRes.Length; i++)
             {

@@ -645,7 +645,7 @@ namespace ceo190K {
             return result;
         }
 
-        protected internal virtual void AddCustomColumns(INb<IrX> columns, string table) {
+        protected internal virtual void AddCustomColumns(INb<OperationItem> columns, string table) {
         }
 
         private void AddIdPseudoColumn(string entityType, string table, string schemaNamespace) {
@@ -917,7 +917,7 @@ namespace ceo190K {
         protected internal string entitySetName = "";
         protected internal string odataTableName = "";
         protected internal string entityTypeName = "";
-        protected internal INb<IrX> resultColumns = new INb<IrX>();
+        protected internal INb<OperationItem> resultColumns = new INb<OperationItem>();
         protected internal INb<string> usedColumnNames = new INb<string>();
         protected internal INq<string, string> hrefTableNames = new INq<string, string>();
         protected internal bool navigationPropertiesAsViews = true;

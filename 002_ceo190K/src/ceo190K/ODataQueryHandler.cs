@@ -388,7 +388,7 @@ namespace ceo190K {
             w.yh("urltype", "direct");
             return url;
         }
-        private static void MapColumns(IrX parameters, ColumnInfo[] columns, bool isNavigation) {
+        private static void MapColumns(OperationItem parameters, ColumnInfo[] columns, bool isNavigation) {
             ItP collections = new ItP();
             // New mappings are appended after any existing elementmap entries, so the earlier
             // entries stay in place.
@@ -422,7 +422,7 @@ namespace ceo190K {
         /// a parent URL. dda is cleared for that call and restored only on success, so on failure
         /// it stays false.
         /// </summary>
-        private bool ApplyParentFilter(OperationContext query, IrX parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
+        private bool ApplyParentFilter(OperationContext query, OperationItem parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
             INq<String, ODataColumn> filters = new INq<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
             String entitySet = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
@@ -458,13 +458,13 @@ namespace ceo190K {
             String h = "";
             return h;
         }
-        private static void SetParentIds(ColumnInfo[] columns, IrX parameters) {
+        private static void SetParentIds(ColumnInfo[] columns, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
                 if (ODataRequestBuilder.x(column))
                     parameters.yh("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
             }
         }
-        private static void CollectParentKeys(ColumnInfo[] columns, INq<String, String> values, IrX parameters) {
+        private static void CollectParentKeys(ColumnInfo[] columns, INq<String, String> values, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
@@ -500,7 +500,7 @@ namespace ceo190K {
         /// Results are held back by one. Each call processes the previous result as not last, and
         /// the final one is processed as last after the request.
         /// </summary>
-        public virtual void Ut(IrX h) {
+        public virtual void Ut(OperationItem h) {
             ProcessResult(lastResult, false);
             lastResult = h;
         }
@@ -508,7 +508,7 @@ namespace ceo190K {
         /// Only the first page copies odata:count into count, if count is absent, and applies the
         /// column metadata. A keeppaging marker on the first page stops row handling for that page.
         /// </summary>
-        private void ProcessResult(IrX result, bool isLast) {
+        private void ProcessResult(OperationItem result, bool isLast) {
             if (result == null)
                 return;
             if (isFirstPage && parser != null && result.ne()) {
@@ -612,7 +612,7 @@ namespace ceo190K {
         protected internal INq<String, String> j = new INq<String, String>();
         protected internal INb<String> p = new INb<String>();
         protected internal String ddy = "";
-        private IrX lastResult = null;
+        private OperationItem lastResult = null;
         protected internal bool dea = false;
         protected internal int deb = -1;
         private int pageIndex;

@@ -757,7 +757,7 @@ namespace ceo190K {
             }
             settings.qP();
         }
-        public void cF(INb<IrX> rows) {
+        public void cF(INb<OperationItem> rows) {
         }
     }
     /// <summary>

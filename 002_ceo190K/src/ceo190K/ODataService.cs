@@ -782,7 +782,7 @@ namespace ceo190K {
                     VzF handler = null;
                     try {
                         if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
-                            IrX settings = dfv.qJ();
+                            OperationItem settings = dfv.qJ();
                             AL.OW(dfv.qa(),settings,false);
                             gEF.I(settings);
                             gEO oauth = gEO.jk(settings);

@@ -6,10 +6,10 @@ private int retryDelay;
 private int maxRetries;
 private int reconnectCount;
 private string name;
-private IrX parameters;
+private OperationItem parameters;
 private System.Exception lastError;
 protected internal Nb k;
-public OX(string name, IrX parameters) {
+public OX(string name, OperationItem parameters) {
 this.parameters = parameters;
 this.name = name; this.retryCount = 0; this.reconnectCount = 0; maxRetries = 1;
 }
@@ -70,10 +70,10 @@ private void ExecuteNamed(string operationName, FX.pU request) {
 CO operation = request.B.B(operationName); if (operation == null) {
 throw new bA("CoreException", "Unsupported operation.");
 }
-IrX target = request.o.qa();
-((IrH)target).L(true);
+OperationItem target = request.o.qa();
+((PublishedItem)target).L(true);
 AL.OW(parameters, target, false);
-((IrH)target).L(false);
+((PublishedItem)target).L(false);
 bool isSimple = AL.fM(operation.h); if (!isSimple) {
 IFL loader = new IFL(null);
 Ird reader = ((IKN)request.o).C();

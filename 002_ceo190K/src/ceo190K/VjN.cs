@@ -29,7 +29,7 @@ namespace ceo190K {
 			string rsbinfo = info.ToString();
 			return rsbinfo;
 		}
-		public virtual void Ut(IrX response) {
+		public virtual void Ut(OperationItem response) {
 			bool check = response.ns("href") != 0 || m;
 			if (!check) {
 				throw gEV.V("Test Connection", "The server did not return any tables.", new object[0]);

@@ -85,7 +85,7 @@ namespace ceo190K {
 			string info = "";
 			return info;
 		}
-		public void Ut(IrX response) {
+		public void Ut(OperationItem response) {
 			dcy.qP();
 		}
 		protected internal bool dfp = false;

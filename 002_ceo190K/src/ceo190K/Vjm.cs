@@ -79,7 +79,7 @@ namespace ceo190K {
 			return guid;
 		}
 		public static Ij r(OperationContext context) {
-			IrX settings = context.qa();
+			OperationItem settings = context.qa();
 			bool pooled = settings.ns("connectionpoolkey") > 0;
 			if (!pooled) {
 				settings = context.qJ();

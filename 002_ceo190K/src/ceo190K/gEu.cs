@@ -353,7 +353,7 @@ namespace ceo190K {
 				paths.j("/feed/title", "name");
 				reader.P(paths, "/feed", false);
 				reader.m(url);
-				INb<IrX> rows = reader.Y();
+				INb<OperationItem> rows = reader.Y();
 				currentEntity = new gEW();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
 				currentEntity.G = rows.f() == 0 ? ItW.V(J,

@@ -87,7 +87,7 @@ namespace ceo190K
 			// move items go out with the common inputs alone.
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
-				IrX oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.qJ();
 				oHelper.yh("query:table", base.c);
 				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
@@ -128,7 +128,7 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
-				IrX oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.qJ();
 				oHelper.yh("query:table", base.c);
 				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
@@ -215,7 +215,7 @@ namespace ceo190K
 		}
 
 		// Exchange operation callback...
-		public void Ut(IrX oOutput)
+		public void Ut(OperationItem oOutput)
 		{
 			string key;
 
@@ -275,7 +275,7 @@ namespace ceo190K
 				}
 			}
 			
-			IrX oHelper = _oRequest.qJ();
+			OperationItem oHelper = _oRequest.qJ();
             oHelper.yh("query:table", base.c);
             oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 			r.yh("url", _oRequest.nU("server"));
@@ -347,7 +347,7 @@ namespace ceo190K
             _oRequest.ci(new UpdateItemOperation(), r, this);
 		}
 
-        public void Ut(IrX result)
+        public void Ut(OperationItem result)
 		{
 			_oRequest.Ul("@affectedrows", "1");
 
@@ -361,20 +361,20 @@ namespace ceo190K
 			string attendeeType = ItW.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
 			INb<ctAttendee> l = new INb<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
-            IrX oHelper = _oRequest.qJ();
+            OperationItem oHelper = _oRequest.qJ();
             GetItemOperation op = new GetItemOperation();
 			AL.OW(oHelper, r, false);
-			IrX[] resInfoSet = _oRequest.Ug(op, r);
+			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");
 			gg p = new gg(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
 			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
 			p.m(response);
-			INb<IrX> rows = p.Y();
+			INb<OperationItem> rows = p.Y();
 
 			// Loop through them and stuff them into our new List
-			foreach (IrX t in rows)
+			foreach (OperationItem t in rows)
             {
 				l.Add(new ctAttendee(t.nX("name"), t.nX("emailaddress")));
 			}

@@ -106,7 +106,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
+          INb<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
           ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));

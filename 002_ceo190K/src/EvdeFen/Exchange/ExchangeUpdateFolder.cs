@@ -63,7 +63,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
+          INb<OperationItem> dr = log.Y();
           throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
@@ -91,7 +91,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
+          INb<OperationItem> dr = log.Y();
           ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
         throw new Ab(ex1);

@@ -28,7 +28,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private string CertStoreType;
 		private string CertStorePassword;
 		private string CertSubject;
-		private IrX m_Config;
+		private OperationItem m_Config;
 		private string DataForm;
 		private string FormContentType;
 		private string m_Resp;
@@ -1143,7 +1143,7 @@ namespace System.Data.CData.OAuthUtilities {
 			JwtAssertionParamName = L;
 		}
 
-		private static Ij GetHTTPConfigObj(IrX aConfig) {
+		private static Ij GetHTTPConfigObj(OperationItem aConfig) {
 			if (aConfig == null) {
 				return null;
 			}
