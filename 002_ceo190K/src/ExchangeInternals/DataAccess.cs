@@ -123,7 +123,7 @@ namespace ceo190K {
 				case StatementType.INSERT: name = Graph ? "EXECUTEINSERT" : attendees ? "INSERTUPDATEATTENDEES" : "ADD"; break;
 				case StatementType.UPDATE: name = Graph ? "EXECUTEUPDATE" : attendees ? "INSERTUPDATEATTENDEES" : "UPDATE"; break;
 				case StatementType.DELETE: name = Graph ? "EXECUTEDELETE" : "DELETE"; break;
-				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
+				default: throw new OperationException("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
 			}
 			OperationItem[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
 			if (Graph && parser.GetSelect() != null) {
@@ -176,13 +176,13 @@ namespace ceo190K {
 			if (found != null) {
 				return found;
 			}
-			throw new bA("", XI.u("The stored procedure [{0}] does not exist.", procedure));
+			throw new OperationException("", XI.u("The stored procedure [{0}] does not exist.", procedure));
 		}
 
 		internal static IOperation Procedure(string key) {
 			Type type = ExchangeProviderConfig.I.E(key);
 			if (type == null) {
-				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));
+				throw new OperationException("", XI.u("The operation [{0}] has not been mapped.", key));
 			}
 			return (IOperation)Activator.CreateInstance(type);
 		}
@@ -223,7 +223,7 @@ namespace ceo190K {
 
 			protected override SqlColumn Visit(SqlColumn column) {
 				if (column is SqlGeneralColumn && !Array.Exists(columns, c => ItW.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => ItW.I(i, column.GetColumnName()))) {
-					throw new bA("", XI.u("The column {0} does not exist.", column.GetColumnName()));
+					throw new OperationException("", XI.u("The column {0} does not exist.", column.GetColumnName()));
 				}
 				return base.Visit(column);
 			}
@@ -332,7 +332,7 @@ namespace ceo190K {
 				foreach (SqlValueExpression marker in parser.GetParameterList()) {
 					QueryParameter p = parameters.Get(marker.GetParameterName());
 					if (p == null) {
-						throw new bA("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
+						throw new OperationException("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
 					}
 					marker.UpdateValue(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
 				}

@@ -387,7 +387,7 @@ namespace ceo190K {
 			}
 			if (Graph) {
 				if (GetTables(catalog, schema, table).Length == 0 && GetViews(catalog, schema, table).Length == 0) {
-					throw new bA("", XI.u("The table [{0}] does not exist.", table));
+					throw new OperationException("", XI.u("The table [{0}] does not exist.", table));
 				}
 				return GraphColumns(table);
 			}
@@ -396,7 +396,7 @@ namespace ceo190K {
 					return entry.Value;
 				}
 			}
-			throw new bA("", XI.u("The table [{0}] does not exist.", table));
+			throw new OperationException("", XI.u("The table [{0}] does not exist.", table));
 		}
 
 		/// <summary>The procedures EXEC runs: the operations ExchangeProviderConfig registers, each under the last part of its key, once.</summary>

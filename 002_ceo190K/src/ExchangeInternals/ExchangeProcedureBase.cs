@@ -109,7 +109,7 @@ namespace ceo190K {
 					return item.nX("ews:ChangeKey");
 				}
 			}
-			throw new bA("ExchangeError", "The item [" + itemId + "] was not found.");
+			throw new OperationException("ExchangeError", "The item [" + itemId + "] was not found.");
 		}
 
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
@@ -125,7 +125,7 @@ namespace ceo190K {
 					return item.nX("ews:FolderChangeKey");
 				}
 			}
-			throw new bA("ExchangeError", "The folder [" + folderId + "] was not found.");
+			throw new OperationException("ExchangeError", "The folder [" + folderId + "] was not found.");
 		}
 	}
 }

@@ -156,10 +156,10 @@ namespace ceo190K {
 			} catch (WebException ex) {
 				HttpWebResponse response = ex.Response as HttpWebResponse;
 				if (response == null) {
-					throw new Ab(ex);
+					throw new WrappedOperationException(ex);
 				}
 				string text = Read(response);
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
+				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
 			}
 		}
 
@@ -216,14 +216,14 @@ namespace ceo190K {
 			catch (WebException ex) {
 				response = ex.Response as HttpWebResponse;
 				if (response == null) {
-					throw new Ab(ex);
+					throw new WrappedOperationException(ex);
 				}
 				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
 				string text = Read(response);
 				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
 					return text;
 				}
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
+				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
 			}
 			Take(response);
 			string result = Read(response);
@@ -425,12 +425,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>An error with a code, thrown by the operations.</summary>
-	internal class bA : Exception {
+	internal class OperationException : Exception {
 		public readonly string Code;
-		public bA(string code, string message) : base(message) {
+		public OperationException(string code, string message) : base(message) {
 			Code = code;
 		}
-		public bA(string code, string message, Exception inner) : base(message, inner) {
+		public OperationException(string code, string message, Exception inner) : base(message, inner) {
 			Code = code;
 		}
 		/// <summary>The message.</summary>
@@ -440,15 +440,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>An operation failure wrapping the error that caused it.</summary>
-	internal class Ab : bA {
-		public Ab(string message) : base("", message) { }
-		public Ab(Exception inner) : base("", inner.Message, inner) { }
+	internal class WrappedOperationException : OperationException {
+		public WrappedOperationException(string message) : base("", message) { }
+		public WrappedOperationException(Exception inner) : base("", inner.Message, inner) { }
 	}
 
 	/// <summary>Builds coded errors from a format and its arguments.</summary>
-	internal static class Vz {
-		public static bA j(string code, string format, params object[] args) {
-			return new bA(code, string.Format(CultureInfo.InvariantCulture, format, args));
+	internal static class OperationErrors {
+		public static OperationException j(string code, string format, params object[] args) {
+			return new OperationException(code, string.Format(CultureInfo.InvariantCulture, format, args));
 		}
 	}
 }

@@ -74,7 +74,7 @@ namespace ceo190K {
 			return string.Format(System.Globalization.CultureInfo.InvariantCulture, format, args);
 		}
 		internal static Exception E(string code, string format, object[] args) {
-			return new bA(code, u(format, args));
+			return new OperationException(code, u(format, args));
 		}
 	}
 }

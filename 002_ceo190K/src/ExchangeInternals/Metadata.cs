@@ -266,7 +266,7 @@ namespace ceo190K {
 	/// </summary>
 	internal sealed class mH {
 		public IResultSet A(string table) {
-			throw new bA("", XI.u("The table [{0}] is not cached.", table));
+			throw new OperationException("", XI.u("The table [{0}] is not cached.", table));
 		}
 	}
 
@@ -362,8 +362,8 @@ namespace ceo190K {
 
 	/// <summary>A request error with an HTTP-like status code (400: the query is wrong).</summary>
 	internal static class Nm {
-		public static bA p(int code, string message) {
-			return new bA(code.ToString(CultureInfo.InvariantCulture), message);
+		public static OperationException p(int code, string message) {
+			return new OperationException(code.ToString(CultureInfo.InvariantCulture), message);
 		}
 	}
 
@@ -414,7 +414,7 @@ namespace ceo190K {
 
 		public void Visit(SqlColumn column) {
 			if (column is SqlGeneralColumn && !(column is SqlWildcardColumn) && !resolver.H(column.GetTableName() ?? table, column.GetColumnName())) {
-				throw new bA("", XI.u("The column [{0}] does not exist in the table [{1}].", column.GetColumnName(), table));
+				throw new OperationException("", XI.u("The column [{0}] does not exist in the table [{1}].", column.GetColumnName(), table));
 			}
 		}
 	}

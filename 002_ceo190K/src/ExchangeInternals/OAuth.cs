@@ -7,8 +7,8 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>The OAuth errors: E builds a coded error, D formats a message.</summary>
 	internal static class gEt {
-		internal static bA E(string code, string message, params object[] args) {
-			return new bA(code, D(message, args));
+		internal static OperationException E(string code, string message, params object[] args) {
+			return new OperationException(code, D(message, args));
 		}
 		internal static string D(string message, params object[] args) {
 			return args == null || args.Length == 0 ? message : string.Format(System.Globalization.CultureInfo.InvariantCulture, message, args);

@@ -127,7 +127,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The entity a key or id names is not there.</summary>
-	internal class LK : bA {
+	internal class LK : OperationException {
 		public LK(string message) : base("404", message) { }
 	}
 

@@ -17,7 +17,7 @@ namespace ceo190K {
 
 			string inserts = U.p();
 			if (AL.fM(inserts) || inserts.Equals("|")) {
-				throw new bA("ExchangeError", "You must specify column(s) to insert");
+				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
 			string[] names = U.V().m(typeof(string));
 			string[] values = U.H().m(typeof(string));

@@ -215,7 +215,7 @@ namespace ceo190K {
 		public static ColumnInfo A(string name, CP cache) {
 			ColumnInfo column = cache.r(name);
 			if (column == null) {
-				throw new bA("ExchangeError", "Unknown column [" + name + "].");
+				throw new OperationException("ExchangeError", "Unknown column [" + name + "].");
 			}
 			return column;
 		}

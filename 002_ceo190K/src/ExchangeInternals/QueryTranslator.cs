@@ -91,8 +91,8 @@ namespace ceo190K {
 
 	/// <summary>Coded errors of the OData layer, from a format and its arguments.</summary>
 	internal static class gEV {
-		public static bA V(string code, string message, object[] arguments) {
-			return Vz.j(code, message, arguments);
+		public static OperationException V(string code, string message, object[] arguments) {
+			return OperationErrors.j(code, message, arguments);
 		}
 	}
 

@@ -33,7 +33,7 @@ namespace ceo190K {
 
 		/// <summary>Fails with a coded error.</summary>
 		protected internal void p(int code, string message) {
-			throw new bA(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
+			throw new OperationException(code.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
 		}
 
 		/// <summary>A property value: null is "".</summary>
@@ -46,7 +46,7 @@ namespace ceo190K {
 		protected internal virtual void lX() { O.Add(new VAF()); }
 
 		/// <summary>An I/O failure as the component's error.</summary>
-		protected internal void C(IOException ex) { throw new Ab(ex); }
+		protected internal void C(IOException ex) { throw new WrappedOperationException(ex); }
 
 		/// <summary>Tells the listener an entry starts; it may set skip[0] to pass over it.</summary>
 		protected internal void A(int index, bool[] skip) {

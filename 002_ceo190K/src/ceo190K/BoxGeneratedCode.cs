@@ -82,7 +82,7 @@ namespace ceo190K {
                     if (responseXml.ToLower().Contains("xml")) {
                         outputs.V(responseXml);
                     } else {
-                        throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
+                        throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
                     }
 
                     // Success is detected by the text "NoError" anywhere in the response, not by
@@ -107,13 +107,13 @@ namespace ceo190K {
                         INb<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
-                        throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
                     }
                 } catch (Exception ex) {
                     // A SOAP fault replaces whatever exception was caught with one built from
                     // faultcode and faultstring. This happens only when a response was actually
                     // received and it contains "<s:Fault>". Every failure then leaves wrapped in
-                    // Ab.
+                    // WrappedOperationException.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
                         xpaths.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         xpaths.j("/Envelope/Body/Fault/faultstring", "MessageText");
@@ -121,10 +121,10 @@ namespace ceo190K {
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
                         INb<OperationItem> faultRows = outputs.Y();
-                        ex = new bA("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
                     }
 
-                    throw new Ab(ex);
+                    throw new WrappedOperationException(ex);
                 }
             } finally {
                 // The request is released on every path, including success, error responses and
@@ -826,7 +826,7 @@ namespace ceo190K {
 
                 if (V.Equals("common"))
                 {
-                    throw new bA("500", "When the client credential grant type, the Tenant must be specified!");
+                    throw new OperationException("500", "When the client credential grant type, the Tenant must be specified!");
                 }
             }
 

@@ -32,7 +32,7 @@ namespace ceo190K {
 				if ( !flag ) {
 					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.nU( "platform" ) );
 				} else {
-					throw new bA( "ExchangeError", "ParentFolderName must be specified to create a new folder." );
+					throw new OperationException( "ExchangeError", "ParentFolderName must be specified to create a new folder." );
 				}
 			}
 			// "Exchange_Online" maps to the "Exchange2013_SP1" schema version. Any other platform
@@ -69,7 +69,7 @@ namespace ceo190K {
 						object[] arguments = new object[ 1 ] {
 							contentType
 						};
-						throw Vz.j( code, message, arguments );
+						throw OperationErrors.j( code, message, arguments );
 					}
 					// Success is decided by the raw text containing "NoError" anywhere. Otherwise
 					// the response code and message text of the first response message are raised
@@ -84,7 +84,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/Folders/{0}/FolderId";
 					values = new string[ 1 ] {
@@ -100,7 +100,7 @@ namespace ceo190K {
 					// This path is taken when anything in the try block fails, including the
 					// errors thrown above. If the response text contains a SOAP fault, the fault
 					// code and fault string replace the original exception. Either way the error
-					// is wrapped in Ab.
+					// is wrapped in WrappedOperationException.
 					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
@@ -109,9 +109,9 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
-					throw new Ab( error );
+					throw new WrappedOperationException( error );
 				}
 			} finally {
 				// This runs on both success and failure.
@@ -290,7 +290,7 @@ namespace ceo190K {
 						object[] arguments = new object[ 1 ] {
 							contentType
 						};
-						throw Vz.j( code, message, arguments );
+						throw OperationErrors.j( code, message, arguments );
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
@@ -300,7 +300,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/Items/{0}/ItemId";
 					// The created item is looked up under the element name N gives for the folder,
@@ -323,9 +323,9 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
-					throw new Ab( error );
+					throw new WrappedOperationException( error );
 				}
 			} finally {
 				request.r();
@@ -502,7 +502,7 @@ namespace ceo190K {
 			// fragment of that text, or an empty name, passes. A null folder name throws.
 			flag = "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains( folderName.ToLower() );
 			if ( !flag ) {
-				throw new Ab( "The table name [" + folderName + "] is not a valid table name." );
+				throw new WrappedOperationException( "The table name [" + folderName + "] is not a valid table name." );
 			}
 			// Only folderId is placed in the request. The folder name is used solely for the check
 			// above.
@@ -532,7 +532,7 @@ namespace ceo190K {
 						object[] arguments = new object[ 1 ] {
 							contentType
 						};
-						throw Vz.j( code, message, arguments );
+						throw OperationErrors.j( code, message, arguments );
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
@@ -542,7 +542,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
 					// On success, the response class and response code attributes are returned as
 					// the result row.
@@ -560,9 +560,9 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new bA( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
 					}
-					throw new Ab( error );
+					throw new WrappedOperationException( error );
 				}
 			} finally {
 				request.r();

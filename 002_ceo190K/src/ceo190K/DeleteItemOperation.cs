@@ -28,7 +28,7 @@ namespace ceo190K {
             // "box" or "contacts,d" also passes; an empty folder name passes too, because every
             // string contains the empty string.
             if (!"calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains(folderName.ToLower())) {
-                throw new Ab("The table name [" + folderName + "] is not a valid table name.");
+                throw new WrappedOperationException("The table name [" + folderName + "] is not a valid table name.");
             }
             IN request = new IN(m);
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
@@ -45,7 +45,7 @@ namespace ceo190K {
                     if (contentType.ToLower().Contains("xml")) {
                         parser.V(contentType);
                     } else {
-                        throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
+                        throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
                     }
                     // This is a plain text search over the whole body, so any "NoError" anywhere
                     // in the response counts as success. Without it, the response code and message
@@ -59,7 +59,7 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                         parser.m(response);
                         INb<OperationItem> errors = parser.Y();
-                        throw new bA("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
                     // which produces a single row.
@@ -69,9 +69,9 @@ namespace ceo190K {
                     parser.m(response);
                     parser.I();
                 } catch (System.Exception ex) {
-                    // Any failure, including the bA thrown just above, lands here. When the body
+                    // Any failure, including the OperationException thrown just above, lands here. When the body
                     // holds a SOAP fault, the fault code and string replace the original
-                    // exception, and the result is always wrapped in Ab.
+                    // exception, and the result is always wrapped in WrappedOperationException.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
                         mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
@@ -79,9 +79,9 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
                         INb<OperationItem> faults = parser.Y();
-                        ex = new bA("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
-                    throw new Ab(ex);
+                    throw new WrappedOperationException(ex);
                 }
             } finally {
                 // The request is released on every path, including the error paths.

@@ -129,7 +129,7 @@ namespace ceo190K
             String a = AL.tN(this.O.nU("traversal"), "Shallow");
             if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
             {
-                throw new bA("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
+                throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
             }
             return a;
         }
@@ -304,7 +304,7 @@ namespace ceo190K
         {
             if (AL.fM(this.recurrenceType))
             {
-                throw new bA("ExchangeError", "Recurrence_Type field must be set.");
+                throw new OperationException("ExchangeError", "Recurrence_Type field must be set.");
             }
             return this.recurrenceType;
         }
@@ -315,7 +315,7 @@ namespace ceo190K
         {
             if (AL.fM(this.recurrenceDuration))
             {
-                throw new bA("ExchangeError", "Recurrence_Duration field must be set.");
+                throw new OperationException("ExchangeError", "Recurrence_Duration field must be set.");
             }
             return this.recurrenceDuration;
         }

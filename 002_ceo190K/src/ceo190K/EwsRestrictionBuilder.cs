@@ -125,7 +125,7 @@ namespace ceo190K
 						}
 						catch (Exception)
 						{
-							throw new bA("BuildExchangeData", "The value can not be evaluated");
+							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
 						if (AL.fM(text))
 						{
@@ -306,7 +306,7 @@ namespace ceo190K
 						}
 						catch (Exception)
 						{
-							throw new bA("BuildExchangeData", "The value can not be evaluated");
+							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
 						if (AL.fM(text3))
 						{
@@ -409,7 +409,7 @@ namespace ceo190K
 							}
 							catch (Exception)
 							{
-								throw new bA("BuildExchangeData", "The value can not be evaluated");
+								throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 							}
 							if (sqlColumn.GetColumnName().ToLower().Equals("parentfolderid"))
 							{
@@ -535,7 +535,7 @@ namespace ceo190K
 							{
 								if (this.hasImpersonationUser)
 								{
-									throw new bA("", "Only one impersonation user can be set.");
+									throw new OperationException("", "Only one impersonation user can be set.");
 								}
 								this.hasImpersonationUser = true;
 								result = false;
@@ -618,7 +618,7 @@ namespace ceo190K
 														result = false;
 														return result;
 													}
-													throw new bA("Exchange Error", AL.mb("Unsupported comparison: {0}", new string[]
+													throw new OperationException("Exchange Error", AL.mb("Unsupported comparison: {0}", new string[]
 													{
 														value
 													}));
@@ -921,7 +921,7 @@ namespace ceo190K
 			{
 				string text = "Unsupported operator in filter criteria: [" + comparison.ToString() + "]";
 				string text2 = "ExchangeQueryItem";
-				throw new bA(text2, text);
+				throw new OperationException(text2, text);
 			}
 			return result;
 		}

@@ -323,7 +323,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		
 		//unknown operation mapping for the assigned value
 		}else{
-         throw new bA("ExchangeException","The operation ["+operation+"] has not been mapped.");
+         throw new OperationException("ExchangeException","The operation ["+operation+"] has not been mapped.");
 		}
 		
 		// Only find-item results are flattened through xpathIndex by L(); the other operations

@@ -29,7 +29,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     string updates=U.m();
     if(AL.fM(updates)){
-      throw new bA("ExchangeError","You must specify column(s) to update");
+      throw new OperationException("ExchangeError","You must specify column(s) to update");
     }
     
     string[] names=U.V().m(typeof(string));

@@ -60,7 +60,7 @@ namespace ceo190K {
                     if (contentType.ToLower().Contains("xml")) {
                         parser.V(contentType);
                     } else {
-                        throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
+                        throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
                     }
                     // The text "NoError" anywhere in the body is treated as success; otherwise the
                     // code and message of the first response message are thrown.
@@ -71,7 +71,7 @@ namespace ceo190K {
                         parser.P(mappings, ResponseMessagePath, false);
                         parser.m(response);
                         INb<OperationItem> errors = parser.Y();
-                        throw new bA("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
                     // folder rows. IndexedPagingOffset is the offset to pass back as nextpage.
@@ -120,9 +120,9 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
                         INb<OperationItem> faults = parser.Y();
-                        ex = new bA("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
-                    throw new Ab(ex);
+                    throw new WrappedOperationException(ex);
                 }
             } finally {
                 request.r();

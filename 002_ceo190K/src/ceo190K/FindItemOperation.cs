@@ -111,7 +111,7 @@ namespace ceo190K  {
 					parser.V(contentType);
 				}
 				else {
-					throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
+					throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
 				}
 
 				// Check if the call was successful or if we encountered an error
@@ -123,7 +123,7 @@ namespace ceo190K  {
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
 					INb<OperationItem> rows = parser.Y();
-					throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
 				// work out whether more pages remain.
@@ -155,9 +155,9 @@ namespace ceo190K  {
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					INb<OperationItem> rows = parser.Y();
-					ex = new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
-				throw new Ab(ex);
+				throw new WrappedOperationException(ex);
 			}
 			finally {
 				// Runs whether the call succeeds or fails, so the request is always finished even
@@ -207,7 +207,7 @@ namespace ceo190K  {
 				startValue = startDate.ToString();
 			}
 			catch (System.Exception) {
-				throw new bA("", "Error parsing date values.");
+				throw new OperationException("", "Error parsing date values.");
 			}
 			view = AL.mb(format, new String[] {maxEntriesAttribute, startValue, endValue});
 			String result = view;

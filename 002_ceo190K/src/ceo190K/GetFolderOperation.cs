@@ -53,7 +53,7 @@ namespace ceo190K  {
 					parser.V(contentType);
 				}
 				else {
-					throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
+					throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
 				}
 
 				// Check if the call was successful or if we encountered an error
@@ -64,7 +64,7 @@ namespace ceo190K  {
 					parser.P(mappings, ResponsePath, false);
 					parser.m(response);
 					INb<OperationItem> rows = parser.Y();
-					throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				
 				// Grab all of the fields for each type of folder, if present
@@ -106,9 +106,9 @@ namespace ceo190K  {
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					INb<OperationItem> rows = parser.Y();
-					ex = new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
-				throw new Ab(ex);
+				throw new WrappedOperationException(ex);
 			}
 			finally {
 				request.r();

@@ -161,7 +161,7 @@ namespace ceo190K
             }
             else
             {
-               throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+               throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
             }
 
             // For the attendee lookup the raw response is handed back to the caller in the
@@ -189,7 +189,7 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
                INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
-               throw new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
 
             }
             int fieldnameCount = O.ni("fieldname");
@@ -312,7 +312,7 @@ namespace ceo190K
          catch (Exception e) 
          {
             // A SOAP fault body replaces the caught exception with an ExchangeError built from
-            // faultcode and faultstring. Any exception is then wrapped in Ab.
+            // faultcode and faultstring. Any exception is then wrapped in WrappedOperationException.
             if ( !AL.fM(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
             {
                fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
@@ -321,9 +321,9 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);
                INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
-               e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
-            throw new Ab(e);
+            throw new WrappedOperationException(e);
          }
          finally 
          {

@@ -63,7 +63,7 @@ namespace ceo190K
                 }
                 else
                 {
-                    throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+                    throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
                 }
 
                 // see if there's a response error
@@ -96,7 +96,7 @@ namespace ceo190K
                         faultString = errorNode.nX("MessageText");
                     }
 
-                    throw new bA(errorString, faultString);
+                    throw new OperationException(errorString, faultString);
                 }
 
                 fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/OofState", "OofState");
@@ -124,9 +124,9 @@ namespace ceo190K
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
                     INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
-                    e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
                 }
-                throw new Ab(e);
+                throw new WrappedOperationException(e);
             }
             finally
             {

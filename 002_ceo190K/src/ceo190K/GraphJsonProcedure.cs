@@ -31,7 +31,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 
   public virtual void gs(){
     // Subclasses must override this to set the request target g and, optionally, the body M.
-    throw new bA("500","Method must be overriden!");
+    throw new OperationException("500","Method must be overriden!");
   }
   
   public virtual void E(){

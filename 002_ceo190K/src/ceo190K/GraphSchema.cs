@@ -612,8 +612,8 @@ namespace ceo190K {
       return result;
     }
 
-    public static bA K(string code, string message, params object[] args) {
-      bA result = AV.B(dkf, code, message, args);
+    public static OperationException K(string code, string message, params object[] args) {
+      OperationException result = AV.B(dkf, code, message, args);
       return result;
     }
     public static GraphResources dkf = new GraphResources();
@@ -733,7 +733,7 @@ namespace ceo190K {
 
                     splitQueries.Add(new EvdeFen.Sql.SQLQuery(sqlp, 1));
                   } catch (System.Exception ex) {
-                    throw new bA("", AL.QK(ex));
+                    throw new OperationException("", AL.QK(ex));
                   }
                 }
               }
@@ -754,7 +754,7 @@ namespace ceo190K {
       try {
         goi.Modify(parser);
       } catch (System.Exception ey) {
-        throw new bA("", AL.QK(ey));
+        throw new OperationException("", AL.QK(ey));
       }
     }
   }

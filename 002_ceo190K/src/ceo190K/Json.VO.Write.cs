@@ -180,7 +180,7 @@ namespace ceo190K
 									} else {
 										// Indexes must increase by one; jumping from [0] to [2] is
 										// rejected.
-										throw new bA("Invalid Xpath", "XPath index is invalid.  You have skipped a repeated element.");
+										throw new OperationException("Invalid Xpath", "XPath index is invalid.  You have skipped a repeated element.");
 									}
 								}
 							}
@@ -253,7 +253,7 @@ namespace ceo190K
 								} else {
 									if (last) {current=current.Y(foundAt);current.f(type);}
 									else
-										throw new bA("Invalid Xpath", "XPath index is invalid.  You have skipped a repeated element.");
+										throw new OperationException("Invalid Xpath", "XPath index is invalid.  You have skipped a repeated element.");
 								}
 
 							}
@@ -261,10 +261,10 @@ namespace ceo190K
 					}
 				}
 				current = null;
-			} catch (bA ex) {
+			} catch (OperationException ex) {
 				current = null;
-				// Path errors are rethrown as Ab, with the message from the inner error.
-				throw new Ab("Error adding XPath: " + ex.r());
+				// Path errors are rethrown as WrappedOperationException, with the message from the inner error.
+				throw new WrappedOperationException("Error adding XPath: " + ex.r());
 			}
 		}
 		
@@ -280,7 +280,7 @@ namespace ceo190K
 					// Anything in brackets other than a number, such as "[@id]", is rejected.
 					index = AL.Mr(digits);
 				} catch(Exception) {
-					throw new bA("JsonWriter Error", "Illegal XPath, predicate only supports indicies. XPath="+part);
+					throw new OperationException("JsonWriter Error", "Illegal XPath, predicate only supports indicies. XPath="+part);
 				}
 			return index;
 		}

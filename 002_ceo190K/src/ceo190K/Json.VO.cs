@@ -334,7 +334,7 @@ namespace ceo190K {
 					// Once the columns are fixed, b must fall in 0..aly.V()-1 or the row is
 					// rejected.
 					if (b < 0 || (b >= aly.V()))
-						throw new bA("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
+						throw new OperationException("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
 					if (amk && !AL.fM(amb))
 						amf.G(amb + "[" + b + "]", aly.H(b), value);
 					else amf.G(path + "[" + b + "]", aly.H(b), value);

@@ -281,7 +281,7 @@ namespace ceo190K {
 																						// Any name not listed above is rejected, so a new
 																						// system table needs a branch both here and in
 																						// ExecuteQuery.
-																						throw new bA("", XI.u("The table [{0}] does not exist.", table));
+																						throw new OperationException("", XI.u("The table [{0}] does not exist.", table));
 																					}
 																				}
 																			}
@@ -671,7 +671,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new bA("GetSchemas", AL.QK(ex), ex);
+				throw new OperationException("GetSchemas", AL.QK(ex), ex);
 			}
 
 			INb<OperationItem> rows = new INb<OperationItem>();
@@ -706,7 +706,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new bA("GetCatalogs", AL.QK(ex), ex);
+				throw new OperationException("GetCatalogs", AL.QK(ex), ex);
 			}
 
 			INb<OperationItem> rows = new INb<OperationItem>();
@@ -747,7 +747,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new bA("", AL.QK(ex), ex);
+				throw new OperationException("", AL.QK(ex), ex);
 			}
 
 			// The pattern filter runs only when a pattern was given and the same check holds that
@@ -2051,7 +2051,7 @@ namespace ceo190K {
 						condition = !tokenizer.EOF();
 						if (condition)
 						{
-							throw new bA("ParseReference", XI.u("CustomizedSysTableOrViewColumns value is invalid."));
+							throw new OperationException("ParseReference", XI.u("CustomizedSysTableOrViewColumns value is invalid."));
 						}
 						condition = AL.fM(name) || AL.fM(infoKey);
 						if (condition)
@@ -2062,7 +2062,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new bA("", AL.QK(ex), ex);
+						throw new OperationException("", AL.QK(ex), ex);
 					}
 				}
 				return extraColumns;
@@ -2179,7 +2179,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new bA("", VVO.Y(ex), ex);
+						throw new OperationException("", VVO.Y(ex), ex);
 					}
 				}
 			}
@@ -2204,7 +2204,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new bA("", VVO.Y(ex), ex);
+						throw new OperationException("", VVO.Y(ex), ex);
 					}
 				}
 			}

@@ -113,7 +113,7 @@ namespace ceo190K
             }
             else
             {
-               throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+               throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
             }
 
             // Reading ResponseClass together with ResponseCode lets a failed move come back as row
@@ -140,9 +140,9 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
                INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
-               e = new bA("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
-            throw new Ab(e);
+            throw new WrappedOperationException(e);
          }
          finally 
          {
@@ -193,7 +193,7 @@ namespace ceo190K
          // An empty result means no folder matched, which is reported as 404.
          if (AL.tS(FolderID, ""))
          {
-            throw new bA("404", "The folder specified, does not exist.");
+            throw new OperationException("404", "The folder specified, does not exist.");
          }
        return FolderID;
       }

@@ -129,7 +129,7 @@ namespace ceo190K {
                 }
             } catch (Exception ex) {
                 // Unlike the real-name lookup, a failure here is wrapped and rethrown.
-                throw new Ab(ex);
+                throw new WrappedOperationException(ex);
             }
         }
 

@@ -101,7 +101,7 @@ namespace ceo190K {
             if (this.contentType.Equals("XML")) {
                 B.Q(buffer, offset, count);
             } else {
-                parseError = Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
+                parseError = OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
             }
         }
 
@@ -147,10 +147,10 @@ namespace ceo190K {
 
         public void gM() {
             if (parseError != null) {
-                if (parseError is bA) {
-                    throw (bA)parseError;
+                if (parseError is OperationException) {
+                    throw (OperationException)parseError;
                 }
-                throw new bA("xml", AL.QK(parseError));
+                throw new OperationException("xml", AL.QK(parseError));
             }
             metadata.I = dga;
             bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);

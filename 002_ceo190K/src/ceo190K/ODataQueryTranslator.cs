@@ -1007,7 +1007,7 @@ namespace ceo190K
                         result = ex.skipsql;
                     }
                 }
-                catch (bA error)
+                catch (OperationException error)
                 {
                     // Any resolution error turns the key lookup off. Errors coded "SQL Exception"
                     // only drop this criterion; every other error propagates to the caller.
@@ -1269,7 +1269,7 @@ namespace ceo190K
                                 result = ex.skipsql;
                                 if (this.dfg)
                                 {
-                                    throw new bA("500", "Unable to support filtering on collections of complex types.");
+                                    throw new OperationException("500", "Unable to support filtering on collections of complex types.");
                                 }
                             }
                             else
@@ -1620,7 +1620,7 @@ namespace ceo190K
                 }
                 else
                 {
-                    throw new bA("500", "Unable to resolve a match for the Having element " + formula
+                    throw new OperationException("500", "Unable to resolve a match for the Having element " + formula
                         .GetAlias() + ". Value must also be specified in SELECT.");
                 }
             }

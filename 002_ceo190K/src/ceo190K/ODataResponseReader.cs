@@ -283,7 +283,7 @@ namespace ceo190K {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.m(text);
                         } else {
-                            this.error = Vz.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
                         }
                     }
                 } catch (Exception ex) {
@@ -310,7 +310,7 @@ namespace ceo190K {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.Q(buffer, offset, length);
                         } else {
-                            this.error = Vz.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
                         }
                     }
                 } catch (Exception ex) {
@@ -805,8 +805,8 @@ namespace ceo190K {
         /// <summary>
         /// Builds an error through AV.B using this class's translations.
         /// </summary>
-        public static bA CreateError(string code, string message, params object[] args) {
-            bA result = AV.B(Instance, code, message, args);
+        public static OperationException CreateError(string code, string message, params object[] args) {
+            OperationException result = AV.B(Instance, code, message, args);
             return result;
         }
         public static ODataResources Instance = new ODataResources();

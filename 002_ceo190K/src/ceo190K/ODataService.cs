@@ -335,7 +335,7 @@ namespace ceo190K {
                     if(!AL.fM(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
-                        throw new Ab("You must specify the id in order to perform an update operation.");
+                        throw new WrappedOperationException("You must specify the id in order to perform an update operation.");
                     }
 
                     if(!AL.fM(dfv.nU("customurlparams"))) {
@@ -409,7 +409,7 @@ namespace ceo190K {
                     if(!AL.fM(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
-                        throw new Ab("You must specify the id in order to perform a delete operation.");
+                        throw new WrappedOperationException("You must specify the id in order to perform a delete operation.");
                     }
 
                     if(!AL.fM(dfv.nU("customurlparams"))) {
@@ -508,7 +508,7 @@ namespace ceo190K {
                             dfv.Ul("error_message",error);
                             dfv.qP();
                         } else if (!AL.fM(error)) {
-                            throw new Ab(error);
+                            throw new WrappedOperationException(error);
                         } else if (AL.fM(content) || content.Equals("\r\n")) {
                             dfv.Ul("success", "true");
                             dfv.qP();
@@ -643,7 +643,7 @@ namespace ceo190K {
                 }
                 private string ValidateUrl(string url) {
                     if(url.ToLower().IndexOf("https://") == -1 && url.ToLower().IndexOf("http://") == -1) {
-                        throw new Ab("The url must be a valid http or https url.");
+                        throw new WrappedOperationException("The url must be a valid http or https url.");
                     }
                     return url;
                 }
@@ -689,7 +689,7 @@ namespace ceo190K {
                                 query = url;
                             }else{
                                 if(AL.fM(dfv.nU("entityset"))) {
-                                    throw new Ab("Either specify a directurl, or enter the entityset and url to the Odata services file.");
+                                    throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
                                 query = url + AL.ff(dfv.nU("entityset"));
                             }
@@ -821,7 +821,7 @@ namespace ceo190K {
                         }else{
                             http.j(method);
                         }
-                    }catch(bA ex) {
+                    }catch(OperationException ex) {
                         if(http.W() == 404 && "id".Equals(mode)) { 
                             throw new LK(AL.QK(ex));
                         }
@@ -835,7 +835,7 @@ namespace ceo190K {
                     }catch(System.Exception ex) {
                         string error = AL.QK(ex);
                         if(!error.Equals("Interrupted.")) {
-                            throw new Ab(error);
+                            throw new WrappedOperationException(error);
                         }
                     }finally {
                         if(http != null) {
@@ -937,7 +937,7 @@ namespace ceo190K {
                         messageParts[2]=valueCount.ToString();
                         messageParts[3]=typeCount.ToString();
                         
-                        throw new Ab(messageParts[0]+messageParts[1]+messageParts[2]+messageParts[3]);
+                        throw new WrappedOperationException(messageParts[0]+messageParts[1]+messageParts[2]+messageParts[3]);
                     }
                 }
                 private void AddAcceptHeader(Ij request) {

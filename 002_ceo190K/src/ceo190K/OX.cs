@@ -20,16 +20,16 @@ Execute(request); this.retryCount = 0; retryDelay = Ob.Q(k); succeeded = true; b
 }
 catch (bu ex) {
 bool exhausted = this.reconnectCount >= 1;
-if (exhausted) { throw new bA("CoreException", ex.j(), ex); }
+if (exhausted) { throw new OperationException("CoreException", ex.j(), ex); }
 // Only one reconnect is allowed per instance; after reconnecting, the request runs again
-// immediately, and a second bu is wrapped in bA.
+// immediately, and a second bu is wrapped in OperationException.
 HA reconnect = new HA(k, null); reconnect.A(HI.P); this.reconnectCount++; continue;
 }
 catch (AW ex) {
 error = ex;
 }
-catch (bA ex) {
-// A bA is retried only when an AW sits somewhere in its inner-exception chain; otherwise it is
+catch (OperationException ex) {
+// A OperationException is retried only when an AW sits somewhere in its inner-exception chain; otherwise it is
 // rethrown unchanged.
 error = FindRetryable(ex); if (error == null) { throw; }
 }
@@ -60,7 +60,7 @@ else if (request.y is string) {
 ExecuteNamed((string)request.y, request);
 }
 else {
-throw new bA("CoreException", "Unsupported operation.");
+throw new OperationException("CoreException", "Unsupported operation.");
 }
 }
 private void ExecuteStatement(IOperation statement, FX.pU request) {
@@ -68,7 +68,7 @@ request.o.Ud(statement, parameters);
 }
 private void ExecuteNamed(string operationName, FX.pU request) {
 CO operation = request.B.B(operationName); if (operation == null) {
-throw new bA("CoreException", "Unsupported operation.");
+throw new OperationException("CoreException", "Unsupported operation.");
 }
 OperationItem target = request.o.qa();
 ((PublishedItem)target).L(true);
@@ -97,7 +97,7 @@ args[0] = this.retryCount; args[1] = AL.QK(error);
 connection.ek(XE.B(format, args), 2);
 }
 }
-private AW FindRetryable(bA error) {
+private AW FindRetryable(OperationException error) {
 System.Exception inner = error.InnerException;
 while (inner != null) {
 if (inner is AW) { return (AW)inner; }

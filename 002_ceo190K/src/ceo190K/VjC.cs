@@ -44,7 +44,7 @@ namespace ceo190K {
 					int valueCount = context.ni("paramvalue");
 					check = nameCount == valueCount;
 					if (!check) {
-						throw new Ab("Mismatch between the paramname and paramvalue parameters.");
+						throw new WrappedOperationException("Mismatch between the paramname and paramvalue parameters.");
 					}
 
 					bool formData = AL.tS(context.nU("formencoding"), "FORMDATA");
@@ -64,7 +64,7 @@ namespace ceo190K {
 									client.Q(name, AL.T((ILt)new ItH(ItW.V(value, "file:///".Length))));
 								}
 								catch (Exception ) {
-									throw new Ab("Unable to open the file.");
+									throw new WrappedOperationException("Unable to open the file.");
 								}
 							}
 							else {
@@ -74,7 +74,7 @@ namespace ceo190K {
 						else {
 							check = !value.StartsWith("file:///");
 							if (!check) {
-								throw new Ab("file:///filename is only supported for FORMDATA formencoding (URLENCODED,FORMDATA).");
+								throw new WrappedOperationException("file:///filename is only supported for FORMDATA formencoding (URLENCODED,FORMDATA).");
 							}
 
 							check = index <= 0;

@@ -34,7 +34,7 @@ namespace ceo190K {
 
 			check = !AL.fM(refTable);
 			if (!check) {
-				throw new bA("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
+				throw new OperationException("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 
 			check = !AL.fM(X);

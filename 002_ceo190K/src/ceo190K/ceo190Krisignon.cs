@@ -89,8 +89,8 @@ namespace ceo190K {
       return result;
     }
 
-    public static bA W(string key, string text, params Object[] args) {
-      bA error = AV.B(Q, key, text, args);
+    public static OperationException W(string key, string text, params Object[] args) {
+      OperationException error = AV.B(Q, key, text, args);
 
       return error;
     }
@@ -217,7 +217,7 @@ namespace ceo190K {
     string requiredHeader = null;
     string requiredValue = null;
     bool headerMatched = true;
-    public bA v = null;
+    public OperationException v = null;
     AC decoder = null;
 
     /// <summary>
@@ -259,7 +259,7 @@ namespace ceo190K {
           reader.gg();
         }
       }
-      catch (bA e) {
+      catch (OperationException e) {
         v = e;
       }
     }
@@ -293,7 +293,7 @@ namespace ceo190K {
         try {
           reader.aU(value);
         }
-        catch (bA e) {
+        catch (OperationException e) {
           v = e;
         }
       }
@@ -332,7 +332,7 @@ namespace ceo190K {
     /// </summary>
     public void c(int type, long position, int length, byte[] buffer) {
       if ((!headerMatched) && (v == null)) {
-        v = new Ab("Could not find the required [" + requiredHeader + ": " + requiredValue + "]");
+        v = new WrappedOperationException("Could not find the required [" + requiredHeader + ": " + requiredValue + "]");
       }
       if (v == null && (type == 1))
       try {
@@ -347,11 +347,11 @@ namespace ceo190K {
           parser.j();
         }
       }
-      catch (bA e) {
+      catch (OperationException e) {
         v = e;
       }
       catch (System.Exception e) {
-        v = new Ab(e);
+        v = new WrappedOperationException(e);
       }
     }
 

@@ -161,7 +161,7 @@ namespace ceo190K {
 						object[] args = new object[1] {
 							dfx
 						};
-						reader.lastError = Vz.j(code, message, args);
+						reader.lastError = OperationErrors.j(code, message, args);
 					}
 				}
 			}
@@ -253,15 +253,15 @@ namespace ceo190K {
 		/// Completion notification
 		/// </summary>
 		public void gM() {
-			// A stored error is rethrown as bA, wrapping any other exception type, before any row
+			// A stored error is rethrown as OperationException, wrapping any other exception type, before any row
 			// is emitted.
 			bool p = lastError == null;
 			if (!p) {
-				p = lastError is bA;
+				p = lastError is OperationException;
 				if (!p) {
-					throw new bA("TablesReader", AL.QK(lastError));
+					throw new OperationException("TablesReader", AL.QK(lastError));
 				}
-				throw (bA)lastError;
+				throw (OperationException)lastError;
 			}
 			// An entity built by Y() is added last so it is sorted together with the parsed ones.
 			p = currentEntity == null;
@@ -321,7 +321,7 @@ namespace ceo190K {
 				}
 				p = lastError == null;
 				if (!p) {
-					throw lastError is bA ? (bA)lastError : new bA("TablesReader", AL.QK(lastError));
+					throw lastError is OperationException ? (OperationException)lastError : new OperationException("TablesReader", AL.QK(lastError));
 				}
 			}
 		}
@@ -363,7 +363,7 @@ namespace ceo190K {
 				currentEntity.P = J.EndsWith("/") ? ItW.V(J, 0, J.Length - 1) : J;
 				currentEntity.O = documentKind == 2 ? "Singleton" : "EntitySet";
 			} else {
-				throw new bA("OdataTablesReader", "JSON format is not supported for reading table data from feed.");
+				throw new OperationException("OdataTablesReader", "JSON format is not supported for reading table data from feed.");
 			}
 		}
 

@@ -52,7 +52,7 @@ namespace ceo190K
 			{
 				// Any name outside the mapped set fails here instead of returning null, so every
 				// operation name must be added to this chain.
-				throw new bA("operation", "The operation [" + sOperation + "] has not been mapped.");
+				throw new OperationException("operation", "The operation [" + sOperation + "] has not been mapped.");
 			}
 
 			return oRet;
@@ -98,7 +98,7 @@ namespace ceo190K
 				string sUpdates = U.p();
 				if (AL.fM(sUpdates))
 				{
-					throw new bA("ExchangeError", "You must specify column(s) to update");
+					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 
 				// The column list comes back as "names|values", each half comma-separated, so name
@@ -150,7 +150,7 @@ namespace ceo190K
 				string sUpdates = U.m();
 				if (AL.fM(sUpdates))
 				{
-					throw new bA("ExchangeError", "You must specify column(s) to update");
+					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 				
 				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
@@ -258,12 +258,12 @@ namespace ceo190K
 
 			if (AL.fM(r.nX("emailaddress")))
 			{
-				throw new bA("401", "The email address must be specified.");
+				throw new OperationException("401", "The email address must be specified.");
 			}
 
 			if (AL.fM(r.nX("itemid")))
 			{
-				throw new bA("401", "ItemId must be specified.");
+				throw new OperationException("401", "ItemId must be specified.");
 			}
 
 			if (AL.fM(r.nX("sendmeetinginvitations")) == false)
@@ -271,7 +271,7 @@ namespace ceo190K
 				string param = r.nX("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
 				{
-					throw new bA("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
+					throw new OperationException("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
 				}
 			}
 			
@@ -329,7 +329,7 @@ namespace ceo190K
 				// It wasn't a new attendee and they don't exist already...
 				if (found == false)
 				{
-					throw new bA("404", "The attendee with the specified email, does not exist.");
+					throw new OperationException("404", "The attendee with the specified email, does not exist.");
 				}
 			}
 

@@ -81,7 +81,7 @@ namespace ceo190K {
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
         } else {
-          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         responseSchema.j(itemBase + "@ResponseClass", "ResponseClass");
@@ -109,9 +109,9 @@ namespace ceo190K {
           INb<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
-          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new Ab(ex1);
+        throw new WrappedOperationException(ex1);
       }
       finally {
         // The request is closed on every path, including success and rethrow.

@@ -50,7 +50,7 @@ namespace ceo190K {
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
         } else {
-          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
@@ -64,7 +64,7 @@ namespace ceo190K {
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
           INb<OperationItem> dr = log.Y();
-          throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          throw new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
         // The folder element is named after the folder's type, so each type in FindFolderOperation.b is tried,
@@ -92,9 +92,9 @@ namespace ceo190K {
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
           INb<OperationItem> dr = log.Y();
-          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new Ab(ex1);
+        throw new WrappedOperationException(ex1);
       }
       finally {
         // The request is closed on every path.

@@ -137,7 +137,7 @@ namespace System.Data.CData.OAuthUtilities {
 				return "PLAINTEXT";
 			default:
 				// Values passed to SetSignatureMethod outside 0–3 surface here when signing.
-				throw new Ab(gEt.D("Unknown signature method.", new object[0]));
+				throw new WrappedOperationException(gEt.D("Unknown signature method.", new object[0]));
 			}
 		}
 		public void SetSignatureMethod(int S) {
@@ -615,7 +615,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private void Send2LeggedRequest(string URL, Ij HttpRequestObj, IN HttpPostData) {
 
-			bA Error = null;
+			OperationException Error = null;
 			string Resp = null;
 			Ir respobj = new Ir();
 
@@ -627,7 +627,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 					HttpRequestObj.lM(URL);
 					Resp = respobj.H(HttpPostData, "POST");
-				}catch(bA ee){
+				}catch(OperationException ee){
 					Error = ee;
 				}
 			}finally{
@@ -642,7 +642,7 @@ namespace System.Data.CData.OAuthUtilities {
 			ProcessOrAdd2LeggedResponseValues(Error, Resp);
 		}
 
-		private void ProcessOrAdd2LeggedResponseValues(bA Error, string strResp)
+		private void ProcessOrAdd2LeggedResponseValues(OperationException Error, string strResp)
 		{
 			int index;
 			// The error is thrown straight away only when there is no body. Otherwise the body is
