@@ -11,7 +11,7 @@ namespace ceo190K {
 	/// authscheme, timeout, proxy_*): URL (lM), content type (xi), Accept (u), Authorization (xS),
 	/// connection id (xf), form encoding (xe), and "Name=Value" settings (xT).
 	/// </summary>
-	internal class Ij {
+	internal class HttpRequestSettings {
 		internal readonly OperationItem settings;
 		internal string url = "";
 		internal string contentType = "";
@@ -23,7 +23,7 @@ namespace ceo190K {
 		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		internal readonly IOj headers = new IOj();
 
-		public Ij(OperationItem settings) {
+		public HttpRequestSettings(OperationItem settings) {
 			this.settings = settings ?? new OperationItem();
 		}
 		public void lM(string value) { url = value ?? ""; }
@@ -57,11 +57,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// One HTTP exchange built on Ij: r(body) sets the posted text, Q/D add form fields, y sends it;
+	/// One HTTP exchange built on HttpRequestSettings: r(body) sets the posted text, Q/D add form fields, y sends it;
 	/// M is the content type of the response, r() releases it.
 	/// </summary>
-	internal class IN {
-		internal readonly Ij settings;
+	internal class HttpExchange {
+		internal readonly HttpRequestSettings settings;
 		internal string body = null;
 		internal readonly List<KeyValuePair<string, object>> form = new List<KeyValuePair<string, object>>();
 		private string responseContentType = "";
@@ -73,7 +73,7 @@ namespace ceo190K {
 		private string issuer = "";
 		private string subject = "";
 
-		public IN(Ij settings) {
+		public HttpExchange(HttpRequestSettings settings) {
 			this.settings = settings;
 		}
 		public void r(string value) { body = value; }
@@ -397,24 +397,24 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Runs an IN request and returns the response text (m, H, B) or bytes (T); T() gives the last text.</summary>
-	internal class Ir {
+	/// <summary>Runs an HttpExchange request and returns the response text (m, H, B) or bytes (T); T() gives the last text.</summary>
+	internal class HttpRequestRunner {
 		private string last = null;
 
-		public string m(IN request) {
+		public string m(HttpExchange request) {
 			return request.y();
 		}
-		public string H(IN request, string method) {
+		public string H(HttpExchange request, string method) {
 			request.settings.Method(method);
 			return last = request.y();
 		}
-		public byte[] T(IN request, string method) {
+		public byte[] T(HttpExchange request, string method) {
 			byte[] bytes = request.Bytes(method);
 			last = System.Text.Encoding.UTF8.GetString(bytes);
 			return bytes;
 		}
 		public string T() { return last; }
-		public string B(IN request, string method, string charset) {
+		public string B(HttpExchange request, string method, string charset) {
 			byte[] bytes = request.Bytes(method);
 			Encoding encoding = Encoding.UTF8;
 			if (!AL.fM(charset)) {

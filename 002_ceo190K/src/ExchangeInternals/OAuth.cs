@@ -103,15 +103,15 @@ namespace ceo190K {
 				VzV.Append(body, name.Substring("oauthparam:".Length), input.nX(name));
 			}
 
-			Ij settings = new Ij(input);
+			HttpRequestSettings settings = new HttpRequestSettings(input);
 			settings.lM(input.nX("OAuthAccessTokenUrl"));
 			settings.xi("application/x-www-form-urlencoded");
 			settings.u("application/json");
-			IN request = new IN(settings);
+			HttpExchange request = new HttpExchange(settings);
 			request.r(body.ToString());
 			string response;
 			try {
-				response = new Ir().m(request);
+				response = new HttpRequestRunner().m(request);
 			}
 			finally {
 				request.r();

@@ -94,7 +94,7 @@ namespace ceo190K {
 		void ai(string contentType);
 		void aU(string version);
 		void aO(bool value);
-		void ae(IN response);
+		void ae(HttpExchange response);
 		void gz(string url);
 		bool ga();
 		void gg();
@@ -131,10 +131,10 @@ namespace ceo190K {
 	/// settings; T keeps the last response, whose cookies (T.k()) later calls read.
 	/// </summary>
 	internal class Vzs {
-		protected internal IN T = null;
+		protected internal HttpExchange T = null;
 
 		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
-			Ij request = new Ij(context.qa());
+			HttpRequestSettings request = new HttpRequestSettings(context.qa());
 			request.lM(url);
 			request.Method(method);
 			request.xi(AL.tN(contentType, "application/json"));
@@ -142,9 +142,9 @@ namespace ceo190K {
 			if (!AL.fM(context.nU("cookies"))) {
 				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
 			}
-			T = new IN(request);
+			T = new HttpExchange(request);
 			T.r(body);
-			return new Ir().m(T);
+			return new HttpRequestRunner().m(T);
 		}
 	}
 
@@ -162,7 +162,7 @@ namespace ceo190K {
 
 	/// <summary>A sent request: its HTTP exchange (L) and the body read as bytes (g) or as text (F).</summary>
 	internal class Vzj {
-		public IN L = null;
+		public HttpExchange L = null;
 		public byte[] g = null;
 		public string F = null;
 	}

@@ -70,12 +70,12 @@ namespace ceo190K {
             // The attributes are computed from the folder name for both the attendee path and the
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
-            IN request = new IN(base.m);
+            HttpExchange request = new HttpExchange(base.m);
             request.r(AL.mb(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
                 try {
-                    response = new Ir().m(request);
+                    response = new HttpRequestRunner().m(request);
                     string responseXml = request.M();
                     // Any response body that does not contain "xml" (case-insensitive) is rejected
                     // as a 500 error before the result is parsed.

@@ -8,7 +8,7 @@ namespace ceo190K {
 			IOj mappings = new IOj();
 			this.H();
 			string folderName, parentFolderName, parentFolderId, parentFolderXml, serverVersion;
-			IN request;
+			HttpExchange request;
 			string response, contentType;
 			INb < OperationItem > records;
 			string folderIdPath;
@@ -40,7 +40,7 @@ namespace ceo190K {
 			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
 			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
 			string foldersXml = BuildFolderXml( folderName );
-			request = new IN( m );
+			request = new HttpExchange( m );
 			// Placeholder {4} holds the impersonation header and sits inside soap:Header.
 			// Placeholder {1} is the optional attribute text for the CreateFolder element.
 			string template = "<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateFolder {1} >\r\n      <ParentFolderId>\r\n{2}      </ParentFolderId>\r\n      <Folders>\r\n        {3}\r\n      </Folders>\r\n    </CreateFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
@@ -55,7 +55,7 @@ namespace ceo190K {
 			response = "";
 			try {
 				try {
-					response = new Ir().m( request );
+					response = new HttpRequestRunner().m( request );
 					contentType = request.M();
 					// A response that is not XML is reported as a 500 error before any parsing is
 					// attempted. The content type is handed to the output parser only when it
@@ -213,7 +213,7 @@ namespace ceo190K {
 			IOj mappings = new IOj();
 			this.H();
 			string folderName, folderId, folderXml, serverVersion;
-			IN request;
+			HttpExchange request;
 			string response, contentType, itemIdPath;
 			INb < OperationItem > records;
 			bool flag = !AL.x();
@@ -260,7 +260,7 @@ namespace ceo190K {
 				D( O, folderName );
 			}
 			string itemsXml = BuildItemXml( folderName );
-			request = new IN( m );
+			request = new HttpExchange( m );
 			// Placeholders {4} and {5} are the impersonation and time zone headers, and both sit
 			// inside soap:Header.
 			request.r(
@@ -279,7 +279,7 @@ namespace ceo190K {
 			response = "";
 			try {
 				try {
-					response = new Ir().m( request );
+					response = new HttpRequestRunner().m( request );
 					contentType = request.M();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
@@ -484,7 +484,7 @@ namespace ceo190K {
 			IOj mappings = new IOj();
 			this.H();
 			string deleteType, folderName, folderId, serverVersion, contentType;
-			IN request;
+			HttpExchange request;
 			string response;
 			INb < OperationItem > records;
 			bool flag = !AL.x();
@@ -506,7 +506,7 @@ namespace ceo190K {
 			}
 			// Only folderId is placed in the request. The folder name is used solely for the check
 			// above.
-			request = new IN( m );
+			request = new HttpExchange( m );
 			request.r(
 				AL.mb(
 					"<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>    <m:DeleteFolder DeleteType=\"{1}\" >      <m:FolderIds>        <t:FolderId Id=\"{2}\"/>      </m:FolderIds>    </m:DeleteFolder>  </soap:Body></soap:Envelope>",
@@ -521,7 +521,7 @@ namespace ceo190K {
 			response = "";
 			try {
 				try {
-					response = new Ir().m( request );
+					response = new HttpRequestRunner().m( request );
 					contentType = request.M();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {

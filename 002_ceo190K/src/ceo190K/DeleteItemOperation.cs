@@ -30,7 +30,7 @@ namespace ceo190K {
             if (!"calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains(folderName.ToLower())) {
                 throw new WrappedOperationException("The table name [" + folderName + "] is not a valid table name.");
             }
-            IN request = new IN(m);
+            HttpExchange request = new HttpExchange(m);
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
             // {4} impersonation header, which is inserted raw into the SOAP header.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>    <m:DeleteItem {1}>      <m:ItemIds>        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />      </m:ItemIds>    </m:DeleteItem>  </soap:Body></soap:Envelope>";
@@ -38,7 +38,7 @@ namespace ceo190K {
             string response = "";
             try {
                 try {
-                    response = new Ir().m(request);
+                    response = new HttpRequestRunner().m(request);
                     string contentType = request.M();
                     // A non-XML content type usually means an error page or a login page rather
                     // than a service reply; it is turned into a "500" error before any parsing.

@@ -15,7 +15,7 @@ namespace ceo190K
         /// <summary>
         /// The web request 
         /// </summary>
-        public Ij m;
+        public HttpRequestSettings m;
         public OperationContext O;
         /// <summary>
         /// Creates the web request.   Ex Helper function
@@ -23,7 +23,7 @@ namespace ceo190K
         public void H()
         {
             OperationItem webDataBaseProperties = O.qa();
-            this.m = new Ij(webDataBaseProperties);
+            this.m = new HttpRequestSettings(webDataBaseProperties);
             if (AL.tS(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
             {
                 this.m.xS("Bearer " + webDataBaseProperties.nX("token"));

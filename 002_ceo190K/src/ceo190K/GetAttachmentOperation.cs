@@ -26,7 +26,7 @@ namespace ceo190K  {
 			string attachmentFolder = O.nU("AttachmentFolder");
 			// Overwrite is true unless set otherwise, so existing files are replaced by default.
 			bool overwrite = AL.tH(O.nU("Overwrite"), true);
-			IN request;
+			HttpExchange request;
 			string response, contentType;
 
 			// Use the platform HTTP client
@@ -54,12 +54,12 @@ namespace ceo190K  {
 			}
 			
 			// Build our SOAP Request XML
-			request = new IN(m);
+			request = new HttpExchange(m);
 			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
 			
 			response = "";
 			try {
-				response = new Ir().m(request);
+				response = new HttpRequestRunner().m(request);
 				contentType = request.M();
 
 				// Sanity check the response to make sure it is xml

@@ -23,7 +23,7 @@ namespace ceo190K  {
 			string serverVersion = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
 			string impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
 			string additionalProperties = Q(input);
-			IN request;
+			HttpExchange request;
 			string contentType, response;
 
 			// Use the platform HTTP client
@@ -40,12 +40,12 @@ namespace ceo190K  {
 			}
 			
 			// Build our SOAP Request XML
-			request = new IN(m);
+			request = new HttpExchange(m);
 			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n  xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n  xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:GetFolder Traversal=\"{1}\" >\r\n      <m:FolderShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:FolderShape>\r\n      <m:FolderIds>\r\n        <t:FolderId Id=\"{4}\" />\r\n      </m:FolderIds>\r\n    </m:GetFolder>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, folderId, impersonation}));
 			
 			response = "";
 			try {
-				response = new Ir().m(request);
+				response = new HttpRequestRunner().m(request);
 				contentType = request.M();
 
 				// Sanity check the response to make sure it is xml

@@ -88,7 +88,7 @@ namespace ceo190K
 ";
          }
 
-         IN var_IN = new IN(m);
+         HttpExchange var_IN = new HttpExchange(m);
 
          // Any platform string containing "2007" takes the shorter request below, because that
          // version rejects FilterHtmlContent and ConvertHtmlCodePageToUTF8.
@@ -152,7 +152,7 @@ namespace ceo190K
          {
             // The response is fetched before the request text is checked, so a request without
             // "xml" in it has already been sent when the 500 error is thrown.
-            fullResponse = new Ir().m(var_IN);
+            fullResponse = new HttpRequestRunner().m(var_IN);
 
             string requestString = var_IN.M();
             if (requestString.ToLower().Contains("xml"))

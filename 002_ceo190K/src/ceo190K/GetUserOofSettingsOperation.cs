@@ -34,7 +34,7 @@ namespace ceo190K
             // carries a header even when no impersonation is set.
             string impersonationTag = "  <soap:Header>\r\n" + this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType")) + "  </soap:Header>\r\n";
 
-            IN var_IN = new IN(m);
+            HttpExchange var_IN = new HttpExchange(m);
 
             var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" 
@@ -54,7 +54,7 @@ namespace ceo190K
             string responseString = "";
             try
             {
-                responseString = new Ir().m(var_IN);
+                responseString = new HttpRequestRunner().m(var_IN);
 
                 string requestString = var_IN.M();
                 if (requestString.ToLower().Contains("xml"))

@@ -38,7 +38,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
     OperationItem input=w;
   	AL.Oh(input, ODataErrorPaths.r, ODataErrorPaths.g);
 
-    Ij request = new Ij(input);
+    HttpRequestSettings request = new HttpRequestSettings(input);
 
     request.lM(g);
     request.u("application/json");
@@ -47,14 +47,14 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
     //pass the bearer token here
     request.xS("Bearer " + input.nX("oauthaccesstoken"));
 
-    IN client=new IN(request);
+    HttpExchange client=new HttpExchange(request);
 
     if(!AL.fM(M)){
 	    client.r(M);
     }
 
     try{
-      Q=new Ir().H(client,f);
+      Q=new HttpRequestRunner().H(client,f);
     }finally{
 			client.r();
     }

@@ -25,8 +25,8 @@ namespace ceo190K
                 uri = gIF.V(this.ddd) + "users?$top=1";
             }
 
-            Ij r1 = new Ij(this.w);
-            IN pingD = new IN(r1);
+            HttpRequestSettings r1 = new HttpRequestSettings(this.w);
+            HttpExchange pingD = new HttpExchange(r1);
             r1.u("application/json");
             r1.xS("Bearer " + this.w.nX("oauthaccesstoken"));
             r1.xi("application/json");

@@ -45,7 +45,7 @@ namespace ceo190K
          string itemID = O.nU("itemid");
          string changeKey = O.nU("itemchangekey");
 
-         IN var_IN = new IN(m);
+         HttpExchange var_IN = new HttpExchange(m);
          if (folderDistinguished)
             {
             // set up request based on distinguished folder name
@@ -104,7 +104,7 @@ namespace ceo190K
          string responseString = "";
          try
          {
-            responseString = new Ir().m(var_IN);
+            responseString = new HttpRequestRunner().m(var_IN);
 
             string requestString = var_IN.M();
             if (requestString.ToLower().Contains("xml"))

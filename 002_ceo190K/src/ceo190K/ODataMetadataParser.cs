@@ -73,7 +73,7 @@ namespace ceo190K {
         public void aO(bool value) {
         }
 
-        public void ae(IN value) {
+        public void ae(HttpExchange value) {
         }
 
         public void gz(string value) {

@@ -167,7 +167,7 @@ namespace ceo190K {
         private ODataJsonReader pagingReader = null;
         private ResponseJsonRowReader jsonReader = null;
         private ResponseXmlRowReader xmlReader = null;
-        private IN connection = null;
+        private HttpExchange connection = null;
         /// <summary>
         /// Settings are read in this order because ConfigureJson and ConfigureXml use format,
         /// collectionformat, pushOnNavigation, parentType and navigationType. Both must run after
@@ -216,7 +216,7 @@ namespace ceo190K {
         public void aO(bool capture) {
             this.captureHeaders = capture;
         }
-        public void ae(IN source) {
+        public void ae(HttpExchange source) {
             this.connection = source;
         }
         /// <summary>

@@ -54,7 +54,7 @@ namespace ceo190K {
                 public void m(string url, string mode, string method) {
                     SetCharset(dfv.nU("charset"));
 
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     if(AL.fM(method)) {
                         method = "GET";
@@ -161,7 +161,7 @@ namespace ceo190K {
                             url = T(dfv.nU("url"),"metadata");
                         }
 
-                        Ij request = new Ij(dfv.qa());
+                        HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
                         AddVersionHeaders(request);
 
                         if(request.Cy().Contains("accept")) {
@@ -180,7 +180,7 @@ namespace ceo190K {
                 private void ReadServiceDocument(bool option) {
                     SetCharset(dfv.nU("charset"));
 
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string serviceUrl = "";
                     if(!AL.fM(dfv.nU("_odataserviceurl"))) {
@@ -244,7 +244,7 @@ namespace ceo190K {
                 }
                 public void D(string method) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
                     if(dfx.Equals("")) {
                         dfx = "XML";
                     }
@@ -301,7 +301,7 @@ namespace ceo190K {
                         request.A("x-http-method",method);
                         response = SendRequest(url,postData,request,reader,"POST",false,"");
                     }
-                    IN http = response.L;
+                    HttpExchange http = response.L;
                     if(http.F().ContainsKey("etag")) {
                         dfv.Ul("entry:entry_etag",(string)http.F().p("etag"));
                     }
@@ -315,7 +315,7 @@ namespace ceo190K {
                 }
                 public void Q(string method) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     if(dfx.Equals("")) {
                         dfx = "XML";
@@ -398,7 +398,7 @@ namespace ceo190K {
                 }
                 public void W(string method) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
                     if(AL.fM(method)) {
@@ -442,7 +442,7 @@ namespace ceo190K {
                     }
                 }
                 public void S() {
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
                     if(!AL.fM(J)) {
@@ -521,7 +521,7 @@ namespace ceo190K {
                 }
                 public void f(string url) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string method = dfv.nU("");
                     ODataResponseReader reader = new ODataResponseReader(dfv);
@@ -543,7 +543,7 @@ namespace ceo190K {
                     SendRequest(url,postData,request,reader,method,false,"");
                 }
                 public void B(string url, string navigation) {
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
                     if(!url.EndsWith("/")) {
                         url = url + "/";
                     }
@@ -595,7 +595,7 @@ namespace ceo190K {
                 }
                 public void f(string url, string target, string navigation) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     request.xi("application/xml");
                     string linksUrl = url + "$links/" + navigation;
@@ -629,7 +629,7 @@ namespace ceo190K {
                 }
                 public void m(string url, string target) {
                     SetCharset(dfv.nU("charset"));
-                    Ij request = new Ij(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     if(!url.EndsWith("/")) {
                         url = url + "/";
@@ -759,14 +759,14 @@ namespace ceo190K {
 
                     return result;
                 }
-                private void AddRequestDigest(Ij request, string url) {
+                private void AddRequestDigest(HttpRequestSettings request, string url) {
                     if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
                         url = ItW.V(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
-                        IN contextRequest = new IN(request);
+                        HttpExchange contextRequest = new HttpExchange(request);
                         request.lM(originalUrl);
-                        string contextInfo = new Ir().m(contextRequest);
+                        string contextInfo = new HttpRequestRunner().m(contextRequest);
                         XmlEventReader xml = new XmlEventReader();
                         xml.JG(contextInfo);
                         if(xml.JQ("/GetContextWebInformation/FormDigestValue")) {
@@ -775,10 +775,10 @@ namespace ceo190K {
                         }
                     }
                 }
-                private Vzj SendRequest(string url, string body, Ij request, Vzr reader, string method, bool readText, string mode) {
+                private Vzj SendRequest(string url, string body, HttpRequestSettings request, Vzr reader, string method, bool readText, string mode) {
 
                     Vzj result = new Vzj();
-                    IN http = null;
+                    HttpExchange http = null;
                     VzF handler = null;
                     try {
                         if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
@@ -798,7 +798,7 @@ namespace ceo190K {
                             }
                         }
                         request.lM(url);
-                        result.L = http = new IN(request);
+                        result.L = http = new HttpExchange(request);
                         http.r(body);
 
                         if(reader != null) {
@@ -813,10 +813,10 @@ namespace ceo190K {
 
                         string count = dfv.nU("count");
                         if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
-                            Ir client = new Ir();
+                            HttpRequestRunner client = new HttpRequestRunner();
                             result.g = client.T(http,method);
                         }else if(readText) {
-                            Ir client = new Ir();
+                            HttpRequestRunner client = new HttpRequestRunner();
                             result.F = client.B(http,method,dfv.nU("charset"));
                         }else{
                             http.j(method);
@@ -940,7 +940,7 @@ namespace ceo190K {
                         throw new WrappedOperationException(messageParts[0]+messageParts[1]+messageParts[2]+messageParts[3]);
                     }
                 }
-                private void AddAcceptHeader(Ij request) {
+                private void AddAcceptHeader(HttpRequestSettings request) {
                     if(AL.tH(dfv.nU("appendAcceptHeader"),true)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
@@ -951,7 +951,7 @@ namespace ceo190K {
                         }
                     }
                 }
-                private void AddVersionHeaders(Ij request) {
+                private void AddVersionHeaders(HttpRequestSettings request) {
                     if(dga >= 4) {
                         request.A("OData-MaxVersion","4.0");
                     }else if(dga >= 2 && dga < 4) {

@@ -2,11 +2,11 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
     /// <summary>
-    /// Holds one response body as raw bytes or text, plus the IN connection it came from.
+    /// Holds one response body as raw bytes or text, plus the HttpExchange connection it came from.
     /// </summary>
     internal sealed class ResponseData {
         internal byte[] Bytes = null;
         internal string Text = null;
-        internal IN Connection = null;
+        internal HttpExchange Connection = null;
     }
 }

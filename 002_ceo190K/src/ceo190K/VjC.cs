@@ -25,8 +25,8 @@ namespace ceo190K {
 			}
 
 			this.u = context;
-			Ij request = Vjm.r(context);
-			IN client = new IN(request);
+			HttpRequestSettings request = Vjm.r(context);
+			HttpExchange client = new HttpExchange(request);
 			string postData = context.nU("postdata");
 			check = !AL.fM(postData);
 			if (!check) {
@@ -151,7 +151,7 @@ namespace ceo190K {
 			}
 
 			request.xi(contentType);
-			string content = new Ir().H(client, method);
+			string content = new HttpRequestRunner().H(client, method);
 			context.Ul("statuscode", client.x());
 			context.Ul("rss:guid", Vjm.x(content));
 			check = client.S().Equals("") || client.L().Equals("");

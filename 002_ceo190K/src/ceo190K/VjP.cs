@@ -24,7 +24,7 @@ namespace ceo190K {
 			}
 
 			this.u = context;
-			Ij request = Vjm.r(context);
+			HttpRequestSettings request = Vjm.r(context);
 			string version = context.nU("version");
 			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
@@ -38,8 +38,8 @@ namespace ceo190K {
 				request.xd(context.nF(localFile));
 			}
 
-			IN client = new IN(request);
-			Ir reader = new Ir();
+			HttpExchange client = new HttpExchange(request);
+			HttpRequestRunner reader = new HttpRequestRunner();
 			reader.T(client, "GET");
 			cookies = client.k();
 			headers = client.F();

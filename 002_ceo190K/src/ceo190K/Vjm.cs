@@ -78,7 +78,7 @@ namespace ceo190K {
 			string guid = AL.fN(AL.QM(Encoding.ASCII.GetBytes(content)));
 			return guid;
 		}
-		public static Ij r(OperationContext context) {
+		public static HttpRequestSettings r(OperationContext context) {
 			OperationItem settings = context.qa();
 			bool pooled = settings.ns("connectionpoolkey") > 0;
 			if (!pooled) {
@@ -87,7 +87,7 @@ namespace ceo190K {
 				settings.nR(context.qa());
 			}
 
-			Ij request = new Ij(settings);
+			HttpRequestSettings request = new HttpRequestSettings(settings);
 			return request;
 		}
 		static Vjm() {

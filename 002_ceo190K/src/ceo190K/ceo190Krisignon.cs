@@ -212,7 +212,7 @@ namespace ceo190K {
 namespace ceo190K {
   internal class VzF : IE, j, bL {
     Vzr reader = null;
-    IN parser = null;
+    HttpExchange parser = null;
     string charset = "utf-8";
     string requiredHeader = null;
     string requiredValue = null;
@@ -224,7 +224,7 @@ namespace ceo190K {
     /// The header spec f is read as "Name: value", split at the first ':' with the value trimmed.
     /// If f is empty, no header is required and headerMatched stays true.
     /// </summary>
-    internal VzF(Vzr a, IN e, string f) : base() {
+    internal VzF(Vzr a, HttpExchange e, string f) : base() {
       reader = a;
       parser = e;
       parser.S(this);

@@ -44,7 +44,7 @@ namespace ceo190K {
 		/// </summary>
 		private bool bulkMode = false;
 
-		private IN contentStream = null;
+		private HttpExchange contentStream = null;
 
 		private ItP contentBuffer = new ItP();
 
@@ -106,7 +106,7 @@ namespace ceo190K {
 		/// Sets the content stream for the entire result set
 		/// </summary>
 		/// <param name="stream"></param>
-		public void ae(IN stream) {
+		public void ae(HttpExchange stream) {
 			contentStream = stream;
 		}
 

@@ -64,7 +64,7 @@ namespace ceo190K {
       string itemId = mirorel.nU("itemid");
       string itemChangeKey = mirorel.nU("itemchangekey");
 
-      IN xtw = new IN(m);
+      HttpExchange xtw = new HttpExchange(m);
       // Version, item id and change key are escaped because they go inside XML attributes; the
       // folder block and impersonation header are inserted as given.
       xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
@@ -73,7 +73,7 @@ namespace ceo190K {
       try {
         // The parsed body is kept in xml so the catch block can still look for a SOAP fault if a
         // later step throws.
-        xml = new Ir().m(xtw);
+        xml = new HttpRequestRunner().m(xtw);
         string tempDirty = xtw.M();
 
         // A reply that does not mention "xml" anywhere, such as an HTML error page, is rejected as

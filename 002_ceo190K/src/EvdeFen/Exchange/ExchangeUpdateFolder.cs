@@ -37,14 +37,14 @@ namespace ceo190K {
 
       string updateFields = GenerateUpdateFields(folderName);
       string conflictResolution = ConflictResolution(folderName);
-      IN xtw = new IN(m);
+      HttpExchange xtw = new HttpExchange(m);
       // Version, folder id and change key are escaped for the XML attributes; the update block is
       // built by XPathBuilder and the impersonation header is inserted as given.
       xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
 
       string xml = "";
       try {
-        xml = new Ir().m(xtw);
+        xml = new HttpRequestRunner().m(xtw);
         string tempDirty = xtw.M();
 
         if (tempDirty.ToLower().Contains("xml")) {

@@ -613,11 +613,11 @@ namespace System.Data.CData.OAuthUtilities {
 			return ItW.C(sb, 0, sb.T()-1);
 		}
 
-		private void Send2LeggedRequest(string URL, Ij HttpRequestObj, IN HttpPostData) {
+		private void Send2LeggedRequest(string URL, HttpRequestSettings HttpRequestObj, HttpExchange HttpPostData) {
 
 			OperationException Error = null;
 			string Resp = null;
-			Ir respobj = new Ir();
+			HttpRequestRunner respobj = new HttpRequestRunner();
 
 			try{
 				try{
@@ -781,8 +781,8 @@ namespace System.Data.CData.OAuthUtilities {
 			IOj OtherParams, 
 			IOj ExtraParams) {
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			if(UsingBasicAuth) {
 				// The Authorization header is cleared after the request.
@@ -998,8 +998,8 @@ namespace System.Data.CData.OAuthUtilities {
 				AddParamIfMissing("oauth_callback", CallbackURL);
 			}
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 			HttpPostData.S((IE)new NullOAuthEventHandler());
 			try{
 				Send2LeggedRequest(RequestTokenURL, HttpConfigObj, HttpPostData);
@@ -1089,8 +1089,8 @@ namespace System.Data.CData.OAuthUtilities {
 			m_Config.yh("password", (string)null);
 			m_Config.yh("user", (string)null);
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			ItP sb = new ItP();
 			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
@@ -1143,7 +1143,7 @@ namespace System.Data.CData.OAuthUtilities {
 			JwtAssertionParamName = L;
 		}
 
-		private static Ij GetHTTPConfigObj(OperationItem aConfig) {
+		private static HttpRequestSettings GetHTTPConfigObj(OperationItem aConfig) {
 			if (aConfig == null) {
 				return null;
 			}
@@ -1152,7 +1152,7 @@ namespace System.Data.CData.OAuthUtilities {
 			if (aConfig.ns("connectionpoolkey") <= 0) {
 				aConfig.yh("connectionpoolkey", "OAuthOputils");
 			}
-			return new Ij(aConfig);
+			return new HttpRequestSettings(aConfig);
 		}
 
 		private static string EncodeParam(string value, int version) {
