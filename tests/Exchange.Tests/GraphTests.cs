@@ -24,7 +24,7 @@ namespace Exchange.Tests {
 		internal const string NextEvents = "{\"value\":[{\"id\":\"E2\",\"subject\":\"Launch\",\"start\":{\"dateTime\":\"2024-03-08T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
 
 		internal static Connection Open(string url) {
-			Nb data = new Nb();
+			ExchangeDataConnection data = new ExchangeDataConnection();
 			data.SetConnectionProperty("schema", "MSGraph");
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");

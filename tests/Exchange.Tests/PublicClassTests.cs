@@ -48,7 +48,7 @@ namespace Exchange.Tests {
 
 		/// <summary>Runs a statement the way the command does: through the engine statement on the connection's chain.</summary>
 		internal static IResultSet Execute(string url, string sql, QueryParameterCollection parameters = null) {
-			Nb data = new Nb();
+			ExchangeDataConnection data = new ExchangeDataConnection();
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");
 			data.SetConnectionProperty("platform", "Exchange2013");

@@ -43,7 +43,7 @@ namespace Exchange.Tests {
 		}
 
 		private static OperationItem[] Run(IOperation procedure, LocalEws ews, string sql, string itemId, OperationItem inputs) {
-			Nb connection = new Nb();
+			ExchangeDataConnection connection = new ExchangeDataConnection();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
 			OperationItem input = new OperationItem();

@@ -14,7 +14,7 @@ namespace EvdeFen.ADO.NET.Exchange {
 	public abstract class BaseConnection : DbConnection {
 		private Connection connection;
 
-		internal abstract Nb DataConnection { get; }
+		internal abstract ExchangeDataConnection DataConnection { get; }
 
 		/// <summary>The data access the engine runs statements through.</summary>
 		internal abstract IDataAccess GetDataAccess();

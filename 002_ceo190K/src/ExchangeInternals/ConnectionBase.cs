@@ -17,7 +17,7 @@ namespace ceo190K {
 		public delegate void Ge(object sender, string message);
 
 		internal string k = "";
-		internal Nb w;
+		internal ExchangeDataConnection w;
 		internal IOj avo = new IOj();
 		internal Ge r;
 		internal System.Data.CData.Exchange.SyncTransformEventHandler R;
@@ -147,7 +147,7 @@ namespace ceo190K {
 
 		/// <summary>Reads or, given "name=value", sets one setting of the data connection; returns its value.</summary>
 		internal string T(VVF config) {
-			Nb connection = DataConnection;
+			ExchangeDataConnection connection = DataConnection;
 			if (config.Value != null) {
 				connection.SetConnectionProperty(AL.Md(config.Name), config.Value);
 			}

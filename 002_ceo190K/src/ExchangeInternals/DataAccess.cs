@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>
 	/// The bottom of the data access chain (ExchangeProviderConfig.m): runs each statement by the procedure ExchangeProviderConfig.I
-	/// registers for it, on the data connection (Nb.RunProcedure). SELECT, INSERT (ADD), UPDATE and
+	/// registers for it, on the data connection (ExchangeDataConnection.RunProcedure). SELECT, INSERT (ADD), UPDATE and
 	/// DELETE on a table run the procedure of that name; INSERT and UPDATE on an attendee table
 	/// (Calendar_RequiredAttendees, Calendar_OptionalAttendees) run INSERTUPDATEATTENDEES; EXEC runs
 	/// the procedure registered under its name. The values of the WHERE's equalities joined by AND,
@@ -20,8 +20,8 @@ namespace ceo190K {
 
 		public ProcedureDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
-		private Nb Data {
-			get { return (Nb)connection; }
+		private ExchangeDataConnection Data {
+			get { return (ExchangeDataConnection)connection; }
 		}
 
 		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, ExchangeSchemaOptions), else the provider's.</summary>

@@ -13,7 +13,7 @@ namespace ceo190K {
 	/// tables the part ships as data (Tables/*.txt, one line per column: name, type, flags,
 	/// FieldURI, response path, FieldIndex), which GetTables and GetColumns report.
 	/// </summary>
-	internal class Nb : IDataConnection {
+	internal class ExchangeDataConnection : IDataConnection {
 		private readonly Dictionary<string, string> properties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		private static readonly Dictionary<string, ColumnInfo[]> tables = LoadTables();
 		/// <summary>The row limit of a trial licence; -1 when there is none.</summary>
@@ -27,10 +27,10 @@ namespace ceo190K {
 		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
 		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
 
-		public Nb() { }
+		public ExchangeDataConnection() { }
 
 		/// <summary>A data connection for the given framework (the name is kept for the log).</summary>
-		public Nb(string framework) {
+		public ExchangeDataConnection(string framework) {
 			properties["framework"] = framework ?? "";
 		}
 
@@ -432,7 +432,7 @@ namespace ceo190K {
 
 		private static Dictionary<string, ColumnInfo[]> LoadTables() {
 			Dictionary<string, ColumnInfo[]> loaded = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
-			Assembly assembly = typeof(Nb).Assembly;
+			Assembly assembly = typeof(ExchangeDataConnection).Assembly;
 			const string prefix = "ceo190K.Tables.";
 			foreach (string resource in assembly.GetManifestResourceNames()) {
 				if (!resource.StartsWith(prefix) || !resource.EndsWith(".txt")) {
@@ -484,7 +484,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The data connection the connection makes (for a framework named by bEd.s).</summary>
-	internal sealed class Nu : Nb {
+	internal sealed class Nu : ExchangeDataConnection {
 		public Nu(string framework) : base(framework) { }
 	}
 }

@@ -138,7 +138,7 @@ namespace ceo190K {
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
 		public void R(OperationContext output) {
-			string root = gIF.V((Nb)output.nn("connection"));
+			string root = gIF.V((ExchangeDataConnection)output.nn("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}

@@ -183,7 +183,7 @@ namespace ceo190K {
 		}
 		/// <summary>Logs a transfer (its title and the length of its content) to the connection's log.</summary>
 		public void Uw(string title, string content) {
-			Nb connection = nn("connection") as Nb;
+			ExchangeDataConnection connection = nn("connection") as ExchangeDataConnection;
 			if (connection != null) {
 				connection.Log(title + " (" + (content ?? "").Length + " characters)");
 			}

@@ -310,7 +310,7 @@ namespace ceo190K {
 	internal sealed class Og {
 		private Og() { }
 
-		public static Og N(Nb connection, string connectionId) { return new Og(); }
+		public static Og N(ExchangeDataConnection connection, string connectionId) { return new Og(); }
 
 		public void I(SqlReplicateStatement replicate) { }
 		public bool Q() { return false; }
@@ -374,7 +374,7 @@ namespace ceo190K {
 	internal sealed class YI {
 		private INq<string, CP> tables = new INq<string, CP>();
 
-		public YI(Nb connection) { }
+		public YI(ExchangeDataConnection connection) { }
 
 		public void m(SqlParser parser, INq<string, CP> tableColumns) {
 			tables = tableColumns;
@@ -401,7 +401,7 @@ namespace ceo190K {
 		private readonly YI resolver;
 		private readonly string table;
 
-		public KP(Nb connection, YI resolver, string catalog, string schema, string table, INq<string, CP> tableColumns) {
+		public KP(ExchangeDataConnection connection, YI resolver, string catalog, string schema, string table, INq<string, CP> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
@@ -431,7 +431,7 @@ namespace ceo190K {
 	internal sealed class qg : IResultSet {
 		private readonly ItemResultSet rows;
 
-		public qg(INb<OperationItem> rows, SqlQueryStatement statement, Nb connection, CP columns) {
+		public qg(INb<OperationItem> rows, SqlQueryStatement statement, ExchangeDataConnection connection, CP columns) {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {

@@ -5,8 +5,8 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
 	internal static partial class ms {
-		private static Nb Connection(OperationContext context) {
-			return (Nb)context.nn("connection");
+		private static ExchangeDataConnection Connection(OperationContext context) {
+			return (ExchangeDataConnection)context.nn("connection");
 		}
 
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
@@ -24,7 +24,7 @@ namespace ceo190K {
 		}
 
 		public static TableInfo Y(OperationContext context, string table, bool strict) {
-			Nb connection = Connection(context);
+			ExchangeDataConnection connection = Connection(context);
 			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
 		}
 

@@ -78,7 +78,7 @@ namespace ceo190K {
 
 	/// <summary>Splits a query into one query per value of a column (the QuerySlicer of a schema).</summary>
 	internal interface IQuerySlicer {
-		SQLQuery[] cd(Nb connection, SQLQuery query);
+		SQLQuery[] cd(ExchangeDataConnection connection, SQLQuery query);
 	}
 
 	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>

@@ -14,7 +14,7 @@ namespace ceo190K {
 	internal partial class ODataRequestBuilder {
 		protected internal OperationContext dcy = null;
 		protected internal OperationItem w = null;
-		protected internal Nb ddd = null;
+		protected internal ExchangeDataConnection ddd = null;
 		protected internal string X = "";
 		protected internal bool dda = false;
 		protected internal bool ddb = true;
@@ -36,7 +36,7 @@ namespace ceo190K {
 			w = new OperationItem();
 			AL.OW(context.qa(), w, false);
 			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
-			ddd = (Nb)context.nn("connection");
+			ddd = (ExchangeDataConnection)context.nn("connection");
 			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
 			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
 			if (!AL.fM(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
@@ -282,7 +282,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
-		public static void S(bool refresh, Nb connection, OperationItem response) {
+		public static void S(bool refresh, ExchangeDataConnection connection, OperationItem response) {
 			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
 				return;
 			}

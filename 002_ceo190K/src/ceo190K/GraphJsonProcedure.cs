@@ -23,7 +23,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   public virtual void o(OperationContext context){
     L(context);
     gIF.I(w);
-    ResolveRoute((Nb)context.nn("connection"));
+    ResolveRoute((ExchangeDataConnection)context.nn("connection"));
 
     //all commands here are the same operation
     f="POST";
@@ -69,7 +69,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 	/// routes the request to users/{UserId}/ if UserId is in the connection, to groups/{GroupId}/ if GroupId is, otherwise to me/
 	/// </summary>
  
-  private void ResolveRoute(Nb connection){
+  private void ResolveRoute(ExchangeDataConnection connection){
     // If gIK.r holds for this connection, UserId is required, and the query fails when it is
     // empty.
     if(gIK.r(connection) && AL.fM(connection.GetConnectionProperty("UserId"))){

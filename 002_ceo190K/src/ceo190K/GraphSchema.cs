@@ -8,10 +8,10 @@ namespace ceo190K {
     public void R(OperationContext output) {
       dda = false;
 
-      i(output, "EventInstances", gIF.V((Nb)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+      i(output, "EventInstances", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
-      i(output, "MessageAttachments", gIF.V((Nb)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
-      i(output, "EventAttachments", gIF.V((Nb)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+      i(output, "MessageAttachments", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
     public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
@@ -107,9 +107,9 @@ namespace ceo190K {
       p(criteria);
     }
 
-    private Nb graph;
+    private ExchangeDataConnection graph;
     public void u(OperationContext input) {
-      Nb connection = graph = (Nb)input.nn("connection");
+      ExchangeDataConnection connection = graph = (ExchangeDataConnection)input.nn("connection");
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
       dju = djv.GetStatement().GetTableName();
@@ -301,7 +301,7 @@ namespace ceo190K {
     private string recordId = null;
 
     private void LoadUserAndGroup(OperationContext input) {
-      Nb connection = (Nb)input.nn("connection");
+      ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
       noCurrentUser = gIK.r(connection);
 
       if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
@@ -354,14 +354,14 @@ namespace ceo190K {
 
   }
   internal class DependencyFilterDataAccess : EvdeFen.Sql.ProxyIDataAccess {
-    protected internal Nb i = null;
+    protected internal ExchangeDataConnection i = null;
     protected internal INq<string, ColumnCondition> dke = new INq<string, ColumnCondition>();
 
     public bool j = false;
 
     public DependencyFilterDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
       : base(connection, dataAccess) {
-      i = (Nb)connection;
+      i = (ExchangeDataConnection)connection;
     }
 
     public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
@@ -666,7 +666,7 @@ namespace ceo190K {
     protected internal int K = -1;
     protected internal string i;
     public abstract void gk();
-    public EvdeFen.Sql.SQLQuery[] cd(Nb connection, EvdeFen.Sql.SQLQuery query) {
+    public EvdeFen.Sql.SQLQuery[] cd(ExchangeDataConnection connection, EvdeFen.Sql.SQLQuery query) {
       if (connection.bQ()) {
         return null;
       }

@@ -69,7 +69,7 @@ namespace ceo190K {
 
 		private string procedurePattern;
 
-		private Nb dataConnection;
+		private ExchangeDataConnection dataConnection;
 
 		private EvdeFen.Sql.IDataTypeExtension dataTypeExtension;
 
@@ -99,25 +99,25 @@ namespace ceo190K {
 		}
 
 		/// <summary>
-		/// Only an Nb connection is kept. Most members below use it without a null check, so any
+		/// Only an ExchangeDataConnection connection is kept. Most members below use it without a null check, so any
 		/// other connection type leaves them unusable.
 		/// </summary>
 		public MetadataDataAccess(EvdeFen.Sql.IDataConnection connection) : base(connection, null)
 		{
-			bool isNb = connection is Nb;
+			bool isNb = connection is ExchangeDataConnection;
 			if (isNb)
 			{
-				this.dataConnection = (Nb)connection;
+				this.dataConnection = (ExchangeDataConnection)connection;
 				this.dataTypeExtension = this.dataConnection.bf();
 			}
 		}
 		
 		public void SetConnection(EvdeFen.Sql.IDataConnection connection)
 		{
-			bool isNb = connection is Nb;
+			bool isNb = connection is ExchangeDataConnection;
 			if (isNb)
 			{
-				this.dataConnection = (Nb)connection;
+				this.dataConnection = (ExchangeDataConnection)connection;
 			}
 		}
 
@@ -2160,7 +2160,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		private INb<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, Nb connection)
+		private INb<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, ExchangeDataConnection connection)
 		{
 			INb<OperationItem> rows = this.BuildSqlInfoRows(connection);
 			// Only a single column-to-value comparison is applied. Any other WHERE shape returns
@@ -2231,7 +2231,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		private INb<OperationItem> BuildSqlInfoRows(Nb connection)
+		private INb<OperationItem> BuildSqlInfoRows(ExchangeDataConnection connection)
 		{
 			INb<OperationItem> rows = new INb<OperationItem>();
 			string aggregateFunctions = "";
@@ -2398,7 +2398,7 @@ namespace ceo190K {
 		/// <summary>
 		/// Walks the whole access chain and is true if any link is EnhancedDataAccess.
 		/// </summary>
-		private static bool SupportsEnhancedSql(Nb connection)
+		private static bool SupportsEnhancedSql(ExchangeDataConnection connection)
 		{
 			bool supported = false;
 			EvdeFen.Sql.IDataAccess access = connection.iO();

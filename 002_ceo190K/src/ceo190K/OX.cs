@@ -8,7 +8,7 @@ private int reconnectCount;
 private string name;
 private OperationItem parameters;
 private System.Exception lastError;
-protected internal Nb k;
+protected internal ExchangeDataConnection k;
 public OX(string name, OperationItem parameters) {
 this.parameters = parameters;
 this.name = name; this.retryCount = 0; this.reconnectCount = 0; maxRetries = 1;
@@ -46,7 +46,7 @@ public string yt() {
 string result = name;
 return result;
 }
-internal void E(Nb connection) {
+internal void E(ExchangeDataConnection connection) {
 k = connection;
 retryDelay = Ob.Q(k);
 // Delay and retry limit come from the connection; without this call, only one attempt is made.
@@ -90,7 +90,7 @@ this.retryCount++;
 bool hasDelay = error.T() >= 0; if (!hasDelay) { retryDelay *= 2; }
 lastError = error;
 bool noConnection = k == null; if (!noConnection) {
-Nb connection = k;
+ExchangeDataConnection connection = k;
 string format = "Retrying the request attempt number [{0}] after finding error: {1}";
 object[] args = new object[2];
 args[0] = this.retryCount; args[1] = AL.QK(error);

@@ -246,7 +246,7 @@ namespace System.Data.CData.Exchange {
 			}
 		}
 	
-		internal override Nb DataConnection {
+		internal override ExchangeDataConnection DataConnection {
 			get {
 				// The data connection is created on first access, including by read-only
 				// properties such as ConnectionTimeout and Database.
