@@ -178,9 +178,9 @@ namespace ceo190K {
 			return ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 		}
 
-		/// <summary>Whether the provider's capability list (bEd.I) names the capability.</summary>
+		/// <summary>Whether the provider's capability list (ProviderInfo.I) names the capability.</summary>
 		internal bool IV(string capability) {
-			return Array.Exists(bEd.I().Split(','), c => ItW.I(c.Trim(), capability));
+			return Array.Exists(ProviderInfo.I().Split(','), c => ItW.I(c.Trim(), capability));
 		}
 
 		internal CatalogInfo[] Q() {
@@ -483,7 +483,7 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>The data connection the connection makes (for a framework named by bEd.s).</summary>
+	/// <summary>The data connection the connection makes (for a framework named by ProviderInfo.s).</summary>
 	internal sealed class Nu : ExchangeDataConnection {
 		public Nu(string framework) : base(framework) { }
 	}

@@ -956,18 +956,18 @@ namespace System.Data.CData.Exchange {
 
 		public static Dictionary<string, string> GetInformation(string platform) {
 			var info = new Dictionary<string, string>();
-			info.Add("Product", bEd.T("Product") );
-			info.Add("Version", bEd.T("Version") );
-			info.Add("Datasource", bEd.T("Datasource") );
-			info.Add("NodeId", bEd.T("NodeId") );
-			info.Add("HelpURL", bEd.T("HelpURL") );
-			info.Add("SKU", bEd.T("SKU") );
-			info.Add("License", bEd.T("License") );
-			info.Add("Location", bEd.T("Location") );
-			info.Add("Environment", bEd.T("Environment") );
-			info.Add("DataSyncVersion", bEd.T("DataSyncVersion") );
-			info.Add("DataSyncCategory", bEd.T("DataSyncCategory") );
-			info.Add("AppCfg", bEd.T("AppCfg") );
+			info.Add("Product", ProviderInfo.T("Product") );
+			info.Add("Version", ProviderInfo.T("Version") );
+			info.Add("Datasource", ProviderInfo.T("Datasource") );
+			info.Add("NodeId", ProviderInfo.T("NodeId") );
+			info.Add("HelpURL", ProviderInfo.T("HelpURL") );
+			info.Add("SKU", ProviderInfo.T("SKU") );
+			info.Add("License", ProviderInfo.T("License") );
+			info.Add("Location", ProviderInfo.T("Location") );
+			info.Add("Environment", ProviderInfo.T("Environment") );
+			info.Add("DataSyncVersion", ProviderInfo.T("DataSyncVersion") );
+			info.Add("DataSyncCategory", ProviderInfo.T("DataSyncCategory") );
+			info.Add("AppCfg", ProviderInfo.T("AppCfg") );
 			// Besides the fixed keys, the preferred cache options entry is keyed by the option's
 			// own name.
 			info.Add(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions.ToString(), ExchangeProviderConfig.G.GetConfigAsString(global::EvdeFen.Sql.DbOptions.PreferredCacheOptions));

@@ -532,7 +532,7 @@ namespace ceo190K {
 																condition = AL.tS("sys_connection_props", select.GetTableName()) || AL.tS("sys_connection_properties", select.GetTableName());
 																if (condition)
 																{
-																	CF properties = bEd.f();
+																	CF properties = ProviderInfo.f();
 																	INb<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.B(); index++)
 																	{
@@ -2216,16 +2216,16 @@ namespace ceo190K {
 		{
 			INb<OperationItem> rows = new INb<OperationItem>();
 			OperationItem row = OY.G();
-			row.yh("Product", bEd.T("Product"));
-			row.yh("Version", bEd.T("Version"));
-			row.yh("Datasource", bEd.T("Datasource"));
-			row.yh("NodeId", bEd.T("NodeId"));
-			row.yh("HelpURL", bEd.T("HelpURL"));
-			row.yh("License", bEd.T("License"));
-			row.yh("Location", bEd.T("Location"));
-			row.yh("Environment", bEd.T("Environment"));
-			row.yh("DataSyncVersion", bEd.T("DataSyncVersion"));
-			row.yh("DataSyncCategory", bEd.T("DataSyncCategory"));
+			row.yh("Product", ProviderInfo.T("Product"));
+			row.yh("Version", ProviderInfo.T("Version"));
+			row.yh("Datasource", ProviderInfo.T("Datasource"));
+			row.yh("NodeId", ProviderInfo.T("NodeId"));
+			row.yh("HelpURL", ProviderInfo.T("HelpURL"));
+			row.yh("License", ProviderInfo.T("License"));
+			row.yh("Location", ProviderInfo.T("Location"));
+			row.yh("Environment", ProviderInfo.T("Environment"));
+			row.yh("DataSyncVersion", ProviderInfo.T("DataSyncVersion"));
+			row.yh("DataSyncCategory", ProviderInfo.T("DataSyncCategory"));
 			rows.Add(row);
 			INb<OperationItem> result = rows;
 			return result;
@@ -2337,8 +2337,8 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("KEY_PROPERTIES", this.dataConnection.eR(EvdeFen.Sql.DbOptions.KeyProperties, null)));
 			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
-			rows.Add(SqlInfoRow("DataSyncVersion".ToUpper(), bEd.T("DataSyncVersion")));
-			rows.Add(SqlInfoRow("DataSyncCategory".ToUpper(), bEd.T("DataSyncCategory")));
+			rows.Add(SqlInfoRow("DataSyncVersion".ToUpper(), ProviderInfo.T("DataSyncVersion")));
+			rows.Add(SqlInfoRow("DataSyncCategory".ToUpper(), ProviderInfo.T("DataSyncCategory")));
 			rows.Add(SqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(connection) ? "true" : "false"));
 			rows.Add(SqlInfoRow("SUPPORTS_BATCH_OPERATIONS", this.dataConnection.IV("bulkinsert") || this.dataConnection.IV("bulkupdate") || this.dataConnection.IV("bulkdelete") ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
@@ -2533,7 +2533,7 @@ namespace ceo190K {
 
 		private static string GetSqlCapabilities()
 		{
-			string result = bEd.I();
+			string result = ProviderInfo.I();
 			return result;
 		}
 
@@ -2564,7 +2564,7 @@ namespace ceo190K {
 
 		private static string[] GetSupportedOperators()
 		{
-			string[] result = bEd.C();
+			string[] result = ProviderInfo.C();
 			return result;
 		}
 

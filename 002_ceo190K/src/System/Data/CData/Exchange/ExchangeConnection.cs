@@ -276,7 +276,7 @@ namespace System.Data.CData.Exchange {
 	
 		public override string DataSource {
 			get {
-				return bEd.d;
+				return ProviderInfo.d;
 			}
 		}
 	
@@ -408,7 +408,7 @@ namespace System.Data.CData.Exchange {
 		internal override void Initialize() {
 			InitializeProperties();
 			// Properties must be loaded into avo before avo is handed to the new data connection.
-			w = new Nu(bEd.s);
+			w = new Nu(ProviderInfo.s);
 			w.S(avo);
 		}
 		internal override void o() {

@@ -7,7 +7,7 @@ namespace ceo190K {
   /// Static metadata for this provider: product strings, supported filter operators and
   /// capabilities, which settings hold secrets, connection-setting records, and lookups by key.
   /// </summary>
-  internal sealed class bEd {
+  internal sealed class ProviderInfo {
     static public string O = "7285";
     static public string j = "Exchange";
     static public string K = "CEREA";
