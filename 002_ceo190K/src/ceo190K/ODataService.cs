@@ -205,7 +205,7 @@ namespace ceo190K {
 
                     bool allowResourceUrl = AL.tH(dfv.nU("allowresourceurl"), false);
 
-                    gEu parser = new gEu(dfv);
+                    TablesFeedReader parser = new TablesFeedReader(dfv);
                     parser.G(option);
                     parser.J = serviceUrl;
 

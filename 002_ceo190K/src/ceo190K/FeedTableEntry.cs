@@ -2,7 +2,7 @@ namespace ceo190K {
 	/// <summary>
 	/// Represents a json or atom extracted entity (table)
 	/// </summary>
-	internal sealed class gEW {
+	internal sealed class FeedTableEntry {
 		/// <summary>
 		/// Defaults to "EntitySet"; a service element other than collection, singleton or
 		/// function-import keeps it.

@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The table Feed reader implementation
 	/// </summary>
-	internal class gEu : ODataService, Vzr, IXmlEventHandler, IJsonReaderEvents {
+	internal class TablesFeedReader : ODataService, Vzr, IXmlEventHandler, IJsonReaderEvents {
 
 		/// <summary>
 		/// Receives xml parser events; te() routes chunks here only when the content type resolved
@@ -20,7 +20,7 @@ namespace ceo190K {
 
 		private Exception lastError = null;
 
-		private IOY < gEW > entities = new IOY < gEW > ();
+		private IOY < FeedTableEntry > entities = new IOY < FeedTableEntry > ();
 
 		private string textBuffer = "";
 
@@ -36,7 +36,7 @@ namespace ceo190K {
 		/// </summary>
 		private int documentKind = 0;
 
-		private gEW currentEntity = null;
+		private FeedTableEntry currentEntity = null;
 
 		/// <summary>
 		/// Applies to one row only: gM() clears it after attaching headers and cookies to the first
@@ -50,7 +50,7 @@ namespace ceo190K {
 
 		private bool outputEntities = true;
 
-		public gEu(OperationContext reader) {
+		public TablesFeedReader(OperationContext reader) {
 			dfv = reader;
 			xmlParser = new XmlEventReader();
 			xmlParser.L(this);
@@ -155,7 +155,7 @@ namespace ceo190K {
 							}
 						}
 					} else {
-						gEu reader = this;
+						TablesFeedReader reader = this;
 						string code = "500";
 						string message = "Invalid markup. Expected xml or json, but instead found [{0}].";
 						object[] args = new object[1] {
@@ -354,7 +354,7 @@ namespace ceo190K {
 				reader.P(paths, "/feed", false);
 				reader.m(url);
 				INb<OperationItem> rows = reader.Y();
-				currentEntity = new gEW();
+				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
 				currentEntity.G = rows.f() == 0 ? ItW.V(J,
 					J.LastIndexOf('/') + 1) : rows.FP(0).nX("name");
@@ -492,7 +492,7 @@ namespace ceo190K {
 					string path = currentPath.ToLower();
 					p = !path.Equals("/service/workspace/collection") && !path.Equals("/service/workspace/singleton") && !path.Equals("/service/workspace/function-import");
 					if (!p) {
-						gEW entity = new gEW();
+						FeedTableEntry entity = new FeedTableEntry();
 						for (int index = 0; index < xmlParser.S(); index++) {
 							string name = xmlParser.K(index);
 							string value = xmlParser.m(index);
@@ -564,7 +564,7 @@ namespace ceo190K {
 				if (!p) {
 					// The title belongs to the entity added last in U(); its text also becomes the
 					// name when no name attribute was given.
-					gEW component = entities.W();
+					FeedTableEntry component = entities.W();
 					p = !AL.fM(component.G);
 					if (!p) {
 						component.G = this.textBuffer;
@@ -599,7 +599,7 @@ namespace ceo190K {
 					// new entity.
 					p = !currentPath.ToLower().Equals("/json/value") && !currentPath.ToLower().Equals("/json/d/entitysets") && !currentPath.ToLower().Equals("/json/entitysets") || !name.Equals("");
 					if (!p) {
-						gEW entity = new gEW();
+						FeedTableEntry entity = new FeedTableEntry();
 						entities.Add(entity);
 					}
 				}
@@ -618,7 +618,7 @@ namespace ceo190K {
 				// its name.
 				bool p = !currentPath.ToLower().StartsWith("/json/value/");
 				if (!p) {
-					gEW entity = entities.W();
+					FeedTableEntry entity = entities.W();
 					p = !currentPath.ToLower().Equals("/json/value/name") && !currentPath.ToLower().Equals("/json/value/tablename");
 					if (!p) {
 						entity.G = AL.tz(this.textBuffer, true);
@@ -648,7 +648,7 @@ namespace ceo190K {
 					// name.
 					p = !currentPath.ToLower().Equals("/json/d/entitysets") && !currentPath.ToLower().Equals("/json/entitysets") || !name.Equals("");
 					if (!p) {
-						gEW entity = entities.W();
+						FeedTableEntry entity = entities.W();
 						entity.G = AL.tz(this.textBuffer, true);
 						entity.P = J + entity.G;
 					}
@@ -716,14 +716,14 @@ namespace ceo190K {
 		/// </summary>
 		/// <param name="source"></param>
 		/// <returns></returns>
-		private IOY<gEW> SortByName(IOY<gEW> source) {
-			IOY<gEW> sorted = new IOY<gEW>();
+		private IOY<FeedTableEntry> SortByName(IOY<FeedTableEntry> source) {
+			IOY<FeedTableEntry> sorted = new IOY<FeedTableEntry>();
 			for (int index = 0; index < source.V(); index++) {
-				gEW entity = source.j(index);
+				FeedTableEntry entity = source.j(index);
 				string name = entity.G;
 				bool inserted = false;
 				for (int position = 0; position < sorted.V(); position++) {
-					gEW current = sorted.j(position);
+					FeedTableEntry current = sorted.j(position);
 					// A name equal to an existing one is placed after it, so ties keep their input
 					// order; names are compared with string.CompareTo.
 					bool after = name.CompareTo(current.G) >= 0;
@@ -738,7 +738,7 @@ namespace ceo190K {
 					sorted.Add(entity);
 				}
 			}
-			IOY<gEW> result = sorted;
+			IOY<FeedTableEntry> result = sorted;
 			return result;
 		}
 
