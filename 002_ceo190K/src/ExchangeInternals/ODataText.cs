@@ -343,10 +343,10 @@ namespace ceo190K {
 	using System.Security.Cryptography;
 
 	/// <summary>
-	/// The HTTP operations' base (GET and POST of Vjm's kind): A runs the operation (ct) and
+	/// The HTTP operations' base (GET and POST of HttpOperationHelpers's kind): A runs the operation (ct) and
 	/// publishes the one item it fills; u is the context it runs in.
 	/// </summary>
-	internal abstract class VI {
+	internal abstract class HttpOperationBase {
 		protected internal OperationContext u;
 
 		protected abstract void ct(OperationContext context);

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	using System.Text;
-	internal sealed class Vjm {
+	internal sealed class HttpOperationHelpers {
 		public static string dfq;
 		public static string e;
 		public static string w;
@@ -90,7 +90,7 @@ namespace ceo190K {
 			HttpRequestSettings request = new HttpRequestSettings(settings);
 			return request;
 		}
-		static Vjm() {
+		static HttpOperationHelpers() {
 			dfq = "<output name=statuscode     desc='The HTTP status code returned from the request.' /><output name=content        desc='The content of the HTTP response.' /><output name=cookie:*       desc='The cookies returned with the response.' /><output name=allcookies     desc='All of the cookies from the response, returned as a single string.' /><output name=header:*       desc='The headers returned with the response.' />";
 			e = "<input name=user            desc='The username to authenticate with if the authscheme parameter is set to something other than None.' /><input name=password        desc='The password to authenticate with if the authscheme parameter is set to something other than None.' /><input name=authscheme      desc='The authorization mechanism to use. Only relevant if user and password are provided. Valid values are BASIC, DIGEST, and NTLM. Defaults to BASIC.' values='NONE,BASIC,DIGEST,NTLM' default='BASIC' />";
 			w = "<input name='version' values='Disabled,1.0,2.0' default='Disabled' desc='The OAuth version. Use OAuth to authorize the request. Default is Disabled.'/><input name='token' desc='The request token for OAuth.'/><input name='token_secret' desc='The request token secret. OAuth 1.0 only.'/><input name='sign_method' values='HMAC-SHA1,PLAINTEXT' default='HMAC-SHA1' desc='The signature method used to calculate the signature for OAuth 1.0.' /><input name='client_id' desc='The client Id. OAuth 1.0 only.'/><input name='client_secret' desc='The client secret. OAuth 1.0 only.'/>";

@@ -1,15 +1,15 @@
 namespace ceo190K {
 	using System;
-	internal class VjC : VI, IOperation {
+	internal class HttpPostOperation : HttpOperationBase, IOperation {
 		public string c() {
 			string info;
 			string[] parts = new string[7];
 			parts[0] = "<mirorel:info desc='Post data to a URL using the HTTP post method.'>";
-			parts[1] = Vjm.g;
-			parts[2] = Vjm.e;
-			parts[3] = Vjm.w;
+			parts[1] = HttpOperationHelpers.g;
+			parts[2] = HttpOperationHelpers.e;
+			parts[3] = HttpOperationHelpers.w;
 			parts[4] = "<input name=header:name#            desc='The name for each custom header to pass with the request.' /><input name=header:value#           desc='The value for each custom header to pass with the request.' />";
-			parts[5] = Vjm.y;
+			parts[5] = HttpOperationHelpers.y;
 			parts[6] = "<input name=url                 desc='The destination URL.' default='' required='true'/><input name=postdata            desc='Data to include in the post. Use file:// followed by a file path to post the contents of a file.' default='' /><input name=contenttype         desc='The content type for the post. Default is application/x-www-form-urlencoded' /><input name=formencoding        desc='When encoding paramname# and paramvalue#, the format to use.' values='URLENCODED,FORMDATA' default='URLENCODED'/><input name=method              desc='The HTTP Method.' default='POST' value='POST,PUT,PATCH' /></mirorel:info>";
 			info = string.Concat(parts);
 			return info;
@@ -25,7 +25,7 @@ namespace ceo190K {
 			}
 
 			this.u = context;
-			HttpRequestSettings request = Vjm.r(context);
+			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			HttpExchange client = new HttpExchange(request);
 			string postData = context.nU("postdata");
 			check = !AL.fM(postData);
@@ -153,7 +153,7 @@ namespace ceo190K {
 			request.xi(contentType);
 			string content = new HttpRequestRunner().H(client, method);
 			context.Ul("statuscode", client.x());
-			context.Ul("rss:guid", Vjm.x(content));
+			context.Ul("rss:guid", HttpOperationHelpers.x(content));
 			check = client.S().Equals("") || client.L().Equals("");
 			if (!check) {
 				context.Ul("ssl:issuer", client.S());
@@ -162,8 +162,8 @@ namespace ceo190K {
 
 			IOj cookies = client.k();
 			IOj headers = client.F();
-			Vjm.u(context, cookies);
-			Vjm.x(context, headers);
+			HttpOperationHelpers.u(context, cookies);
+			HttpOperationHelpers.x(context, headers);
 			context.Ul("content", content);
 			context.Uw(method + " to " + context.nU("url"), content);
 		}

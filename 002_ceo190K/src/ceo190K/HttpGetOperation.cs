@@ -1,13 +1,13 @@
 namespace ceo190K {
 	using System;
-	internal class VjP : VI, IOperation {
+	internal class HttpGetOperation : HttpOperationBase, IOperation {
 		public string c() {
 			string info;
 			string[] parts = new string[5];
 			parts[0] = "<mirorel:info desc='Get a document from the Web using the HTTP get method.'>";
-			parts[1] = Vjm.g;
-			parts[2] = Vjm.e;
-			parts[3] = Vjm.w;
+			parts[1] = HttpOperationHelpers.g;
+			parts[2] = HttpOperationHelpers.e;
+			parts[3] = HttpOperationHelpers.w;
 			parts[4] = "<input name=header:name#            desc='The name for each custom header to pass with the request.' /><input name=header:value#           desc='The value for each custom header to pass with the request.' /><input name=url                 desc='The URL to retrieve.' default='' required='true'/><input name=ifmodifiedsince     desc='The if-modified-since date and time to use as a filter for the results retrieved (for example: Sat, 25 Feb 2006 04:11:47 GMT).' /><input name=localfile           desc='If specified, the results of the get will be written to this file.' /></mirorel:info>";
 			info = string.Concat(parts);
 			return info;
@@ -24,7 +24,7 @@ namespace ceo190K {
 			}
 
 			this.u = context;
-			HttpRequestSettings request = Vjm.r(context);
+			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			string version = context.nU("version");
 			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
@@ -45,15 +45,15 @@ namespace ceo190K {
 			headers = client.F();
 			string content = reader.T();
 			context.Ul("statuscode", client.x());
-			context.Ul("rss:guid", Vjm.x(content));
+			context.Ul("rss:guid", HttpOperationHelpers.x(content));
 			check = client.S().Equals("") || client.L().Equals("");
 			if (!check) {
 				context.Ul("ssl:issuer", client.S());
 				context.Ul("ssl:subject", client.L());
 			}
 
-			Vjm.u(context, cookies);
-			Vjm.x(context, headers);
+			HttpOperationHelpers.u(context, cookies);
+			HttpOperationHelpers.x(context, headers);
 			context.Ul("content", content);
 			context.Uw("Get " + context.nU("url"), content);
 		}
