@@ -4,10 +4,10 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>
 	/// Lists the entity sets and singletons of an OData service as tables (the service document read
-	/// by Vjt): each becomes a table with its real name, href, kind and content type; the service's
+	/// by ODataServiceDocumentOperation): each becomes a table with its real name, href, kind and content type; the service's
 	/// headers give the connection its CSRF token and OData version.
 	/// </summary>
-	internal class Vjb : ODataRequestBuilder, IOperation, IItemSink {
+	internal class ODataEntityLister : ODataRequestBuilder, IOperation, IItemSink {
 		private string entityBaseUrl;
 		protected internal INb<string> seenNames = new INb<string>();
 		internal bool useSimpleNames = false;
@@ -32,7 +32,7 @@ namespace ceo190K {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");
 			}
-			context.ci(new Vjt(), w, this);
+			context.ci(new ODataServiceDocumentOperation(), w, this);
 		}
 
 		public string c() {

@@ -4,7 +4,7 @@ using System.ComponentModel;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-  internal class GraphListViewsProcedure : Vjb, IOperation {
+  internal class GraphListViewsProcedure : ODataEntityLister, IOperation {
     public void R(OperationContext output) {
       dda = false;
 

@@ -8,7 +8,7 @@ namespace ceo190K
     /// <summary>
     /// Tests the connection to Microsoft Graph.
     /// </summary>
-    internal class GraphTestConnectionProcedure : VjN, IOperation
+    internal class GraphTestConnectionProcedure : ODataTestConnectionOperation, IOperation
     {
         /// <summary>
         /// Authenticates and sends a test request to Microsoft Graph.

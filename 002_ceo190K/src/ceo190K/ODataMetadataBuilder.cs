@@ -37,7 +37,7 @@ namespace ceo190K {
                 tableInfo = ms.Y(connection, connection.nU("tablename"), true);
             }
 
-            VjK reader = new VjK();
+            ODataMetadataOperation reader = new ODataMetadataOperation();
 
             bool isNavigationTable = false;
             // For navigation tables the entityset and resource URL properties are not set before

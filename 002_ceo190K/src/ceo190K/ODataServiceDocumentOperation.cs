@@ -1,14 +1,10 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjK : ODataOperationBase, IOperation {
+	internal class ODataServiceDocumentOperation : ODataOperationBase, IOperation {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.L(true);
-		}
-		public EdmModel m() {
-			EdmModel result = this.C != null ? this.C.gX() : null;
-			return result;
+			this.C.N();
 		}
 		public string c() {
 			string info = "";

@@ -1,5 +1,5 @@
 namespace ceo190K {
-	internal class VjN : ODataRequestBuilder, IOperation, IItemSink {
+	internal class ODataTestConnectionOperation : ODataRequestBuilder, IOperation, IItemSink {
 		public void R(OperationContext context) {
 			this.L(context);
 			K(context);
@@ -14,7 +14,7 @@ namespace ceo190K {
 				w.yq("header:value", "Fetch");
 			}
 
-			context.ci((IOperation)new Vjt(), w, (IItemSink)this);
+			context.ci((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
 			check = m;
 			if (!check) {
 				throw gEV.V("Test Connection", "Unrecognized response from the server.", new object[0]);
