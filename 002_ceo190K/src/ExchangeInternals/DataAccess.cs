@@ -51,7 +51,7 @@ namespace ceo190K {
 		private OperationItem GraphInput() {
 			OperationItem values = new OperationItem();
 			if (Graph) {
-				values.yc("url", gIF.V(connection));
+				values.yc("url", GraphHelpers.V(connection));
 			}
 			return values;
 		}

@@ -324,7 +324,7 @@ namespace ceo190K {
 
 		private OperationItem[] RunGraph(string procedure, string table) {
 			OperationItem values = new OperationItem();
-			values.yc("url", gIF.V(this));
+			values.yc("url", GraphHelpers.V(this));
 			if (table != null) {
 				values.yc("tablename", table);
 			}

@@ -5,7 +5,7 @@ using System.Web.Script.Serialization;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-	internal static partial class gIF {
+	internal static partial class GraphHelpers {
 		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
 		public static string V(IDataConnection connection) {
 			string root = connection == null ? null : connection.GetConnectionProperty("Server");
@@ -138,7 +138,7 @@ namespace ceo190K {
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
 		public void R(OperationContext output) {
-			string root = gIF.V((ExchangeDataConnection)output.nn("connection"));
+			string root = GraphHelpers.V((ExchangeDataConnection)output.nn("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}

@@ -155,12 +155,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The Graph settings of a connection: gIF.E gives the column of a table that refers to its
-	/// parent (References), gIF.I gives the input the access token (OAuthAccessToken, else one got
+	/// The Graph settings of a connection: GraphHelpers.E gives the column of a table that refers to its
+	/// parent (References), GraphHelpers.I gives the input the access token (OAuthAccessToken, else one got
 	/// with the refresh token); gIK.r says whether the connection signs in as an application, with
 	/// no signed-in user (me).
 	/// </summary>
-	internal static partial class gIF {
+	internal static partial class GraphHelpers {
 		public static ColumnInfo E(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
 				if (!AL.fM(column.GetExtraInfo("References"))) {

@@ -22,7 +22,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   
   public virtual void o(OperationContext context){
     L(context);
-    gIF.I(w);
+    GraphHelpers.I(w);
     ResolveRoute((ExchangeDataConnection)context.nn("connection"));
 
     //all commands here are the same operation

@@ -8,10 +8,10 @@ namespace ceo190K {
     public void R(OperationContext output) {
       dda = false;
 
-      i(output, "EventInstances", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+      i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
-      i(output, "MessageAttachments", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
-      i(output, "EventAttachments", gIF.V((ExchangeDataConnection)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+      i(output, "MessageAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
     public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
@@ -118,7 +118,7 @@ namespace ceo190K {
       C = ms.p(connection, dju);
       LoadUserAndGroup(input);
 
-      djw = gIF.E(connection, dju);
+      djw = GraphHelpers.E(connection, dju);
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE
           || djv.GetStatementType() == EvdeFen.Sql.StatementType.DELETE) {
         recordId = input.nU("id");
@@ -178,7 +178,7 @@ namespace ceo190K {
     }
 
     public string B() {
-      string result = gIF.V(graph) + m() + BuildStatementPath();
+      string result = GraphHelpers.V(graph) + m() + BuildStatementPath();
       return result;
     }
 
@@ -540,7 +540,7 @@ namespace ceo190K {
       INb<DependencyFilterDataAccess.eU> result = new INb<DependencyFilterDataAccess.eU>();
 
       if (this.statement != null) {
-        EvdeFen.Sql.ColumnInfo columnInfo = gIF.E(connection, statement.GetTableName());
+        EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.E(connection, statement.GetTableName());
 
         if (RequiresDependency(columnInfo, statement)) {
           DependencyFilterDataAccess.eU qm = new DependencyFilterDataAccess.eU(columnInfo.GetColumnName(),

@@ -17,12 +17,12 @@ namespace ceo190K
         {
             base.L(connectionProperties);
             this.dde = "4.0";
-            gIF.I(this.w);
+            GraphHelpers.I(this.w);
 
-            String uri = gIF.V(this.ddd) + "me";
+            String uri = GraphHelpers.V(this.ddd) + "me";
             if (gIK.r(this.ddd))
             {
-                uri = gIF.V(this.ddd) + "users?$top=1";
+                uri = GraphHelpers.V(this.ddd) + "users?$top=1";
             }
 
             HttpRequestSettings r1 = new HttpRequestSettings(this.w);
