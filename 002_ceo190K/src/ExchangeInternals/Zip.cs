@@ -5,20 +5,20 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The ZIP component the JAR writer VuA runs on, over System.IO.Compression: O holds the entries, ld writes them
+	/// The ZIP component the JAR writer JarWriter runs on, over System.IO.Compression: O holds the entries, ld writes them
 	/// into the archive file, lM reads the entry list of the archive file, wl extracts one entry of the archive read.
 	/// </summary>
-	internal class Vub {
-		/// <summary>The entries (VAF), added through lX.</summary>
+	internal class ZipComponent {
+		/// <summary>The entries (ZipEntry), added through lX.</summary>
 		protected internal IOH O = new IOH();
 		/// <summary>What the component does now: 0 idle, 1 reading the archive, 2 writing it.</summary>
 		protected internal int chh;
 		/// <summary>Set to stop: no further entry is written or extracted.</summary>
 		protected internal bool chi;
 		/// <summary>The listener told of each entry written or extracted.</summary>
-		protected internal LH chn;
+		protected internal IZipListener chn;
 		/// <summary>The archive read by lM.</summary>
-		protected internal VCr a;
+		protected internal ZipArchiveReader a;
 		/// <summary>The archive file.</summary>
 		public string ArchiveFile = "";
 		/// <summary>The folder that entries read from the archive are extracted into.</summary>
@@ -26,7 +26,7 @@ namespace ceo190K {
 		private string charset = "";
 
 		/// <summary>The owner and the context it runs in (the listener is taken by the subclass).</summary>
-		public Vub(object owner, object context) { }
+		public ZipComponent(object owner, object context) { }
 
 		/// <summary>The encoding of the entry names ("" for the archive's own).</summary>
 		protected internal void p(string value) { charset = Y(value); }
@@ -43,7 +43,7 @@ namespace ceo190K {
 		protected internal bool u() { return chh != 0; }
 
 		/// <summary>Adds a new entry.</summary>
-		protected internal virtual void lX() { O.Add(new VAF()); }
+		protected internal virtual void lX() { O.Add(new ZipEntry()); }
 
 		/// <summary>An I/O failure as the component's error.</summary>
 		protected internal void C(IOException ex) { throw new WrappedOperationException(ex); }
@@ -68,7 +68,7 @@ namespace ceo190K {
 			if (ArchiveFile.Length == 0) p(119, "A valid archive filename must be specified.");
 			chh = 2;
 			try {
-				using (VCs output = new VCs(new FileStream(ArchiveFile, FileMode.Create, FileAccess.ReadWrite), NameEncoding())) {
+				using (ZipArchiveWriter output = new ZipArchiveWriter(new FileStream(ArchiveFile, FileMode.Create, FileAccess.ReadWrite), NameEncoding())) {
 					for (int index = 0; index < O.u() && !chi; index++) {
 						Ft(index, output);
 					}
@@ -81,12 +81,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>Writes one entry: a folder (attribute 16) as its name, else the content of its file.</summary>
-		protected internal virtual void Ft(int index, VCs output) {
-			VAF entry = (VAF)O.m(index);
+		protected internal virtual void Ft(int index, ZipArchiveWriter output) {
+			ZipEntry entry = (ZipEntry)O.m(index);
 			bool[] skip = new bool[1];
 			A(index, skip);
 			if (skip[0]) return;
-			VCI header = new VCI(entry.r());
+			ZipEntryHeader header = new ZipEntryHeader(entry.r());
 			header.T(8);
 			header.Pb(entry.a);
 			bool folder = (entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal);
@@ -111,12 +111,12 @@ namespace ceo190K {
 			chh = 1;
 			try {
 				if (a != null) a.Dispose();
-				a = new VCr(ArchiveFile, NameEncoding());
+				a = new ZipArchiveReader(ArchiveFile, NameEncoding());
 				O.Clear();
 				for (int index = 0; index < a.f(); index++) {
-					VCI header = a.Q(index);
+					ZipEntryHeader header = a.Q(index);
 					lX();
-					VAF entry = (VAF)O.m(index);
+					ZipEntry entry = (ZipEntry)O.m(index);
 					entry.B(header.name);
 					entry.Z(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
 					entry.K(header.attributes);
@@ -131,7 +131,7 @@ namespace ceo190K {
 
 		/// <summary>Extracts one entry of the archive read: a folder is created, a file written.</summary>
 		protected internal virtual void wl(int index) {
-			VAF entry = (VAF)O.m(index);
+			ZipEntry entry = (ZipEntry)O.m(index);
 			try {
 				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
 					Directory.CreateDirectory(entry.iK());
@@ -174,13 +174,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>The listener of a ZIP component: A when an entry starts (skip[0] passes over it), B when it is done.</summary>
-	internal interface LH {
+	internal interface IZipListener {
 		void A(int index, bool[] skip);
 		void B(int index);
 	}
 
 	/// <summary>An entry of a ZIP component: its name in the archive, its file on disk and its attributes (16 a folder).</summary>
-	internal class VAF {
+	internal class ZipEntry {
 		private string name = "";
 		private string file = "";
 		internal int a;
@@ -197,7 +197,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The header of an entry written or read: name, method (8 deflated, 0 stored), time, attributes, extra field.</summary>
-	internal class VCI {
+	internal class ZipEntryHeader {
 		internal string name;
 		internal int method = 8;
 		internal DateTime time = DateTime.Now;
@@ -205,7 +205,7 @@ namespace ceo190K {
 		/// <summary>The extra field (System.IO.Compression writes none; it stays with the header).</summary>
 		internal byte[] extra = new byte[0];
 
-		public VCI(string name) { this.name = name; }
+		public ZipEntryHeader(string name) { this.name = name; }
 		public void PP(byte[] value) { extra = value ?? new byte[0]; }
 		public void T(int value) { method = value; }
 		/// <summary>Dates the entry now.</summary>
@@ -215,15 +215,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>Writes entries into a ZIP archive: gd starts one, cc writes its data, Md ends it.</summary>
-	internal sealed class VCs : IDisposable {
+	internal sealed class ZipArchiveWriter : IDisposable {
 		private readonly ZipArchive archive;
 		private Stream current;
 
-		public VCs(Stream output, Encoding names) {
+		public ZipArchiveWriter(Stream output, Encoding names) {
 			archive = new ZipArchive(output, ZipArchiveMode.Create, false, names);
 		}
 
-		public void gd(VCI header) {
+		public void gd(ZipEntryHeader header) {
 			Md();
 			ZipArchiveEntry entry = archive.CreateEntry(header.name, header.method == 0 ? CompressionLevel.NoCompression : CompressionLevel.Optimal);
 			entry.LastWriteTime = header.time;
@@ -245,18 +245,18 @@ namespace ceo190K {
 	}
 
 	/// <summary>Reads a ZIP archive: f counts the entries, Q gives one's header, u opens its data.</summary>
-	internal sealed class VCr : IDisposable {
+	internal sealed class ZipArchiveReader : IDisposable {
 		private readonly ZipArchive archive;
 
-		public VCr(string file, Encoding names) {
+		public ZipArchiveReader(string file, Encoding names) {
 			archive = new ZipArchive(new FileStream(file, FileMode.Open, FileAccess.Read), ZipArchiveMode.Read, false, names);
 		}
 
 		public int f() { return archive.Entries.Count; }
 
-		public VCI Q(int index) {
+		public ZipEntryHeader Q(int index) {
 			ZipArchiveEntry entry = archive.Entries[index];
-			VCI header = new VCI(entry.FullName);
+			ZipEntryHeader header = new ZipEntryHeader(entry.FullName);
 			header.time = entry.LastWriteTime.LocalDateTime;
 			header.attributes = entry.ExternalAttributes;
 			return header;

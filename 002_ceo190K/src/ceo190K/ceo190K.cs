@@ -9,7 +9,7 @@ using System.Transactions;
 using System.Security.Cryptography;
 using Microsoft.SqlServer.Server;
 namespace ceo190K {
-   internal sealed class VuA:Vub {
+   internal sealed class JarWriter:ZipComponent {
       private byte[] jarMagic;
       private bool writeMetaInfDirectory;
       private bool writeDefaultManifest;
@@ -21,13 +21,13 @@ namespace ceo190K {
          jarMagic[3] = 0x00;
       }
       private String manifest = "";
-      public VuA(Object owner,Object context):
+      public JarWriter(Object owner,Object context):
       base(owner,context) {
          InitJarMagic();
          p("UTF-8");
-         bool skip = !(owner is LH);
+         bool skip = !(owner is IZipListener);
          if (!skip) {
-            chn = (LH)owner;
+            chn = (IZipListener)owner;
          }
       }
       private byte[] GetDefaultManifest() {
@@ -49,7 +49,7 @@ namespace ceo190K {
          this.manifest = Y(value);
       }
       protected internal override void lX() {
-         O.Add(new Vus());
+         O.Add(new JarEntry());
       }
       public override void ld() {
          int metaInfIndex;
@@ -66,7 +66,7 @@ namespace ceo190K {
          // The scan stops as soon as both the folder and the manifest have been found; if a name
          // occurs more than once, only its first match is used.
          while(index<O.u() && (metaInfIndex==-1 || manifestIndex==-1)) {
-            name = ((Vus)O.m(index)).r();
+            name = ((JarEntry)O.m(index)).r();
             skip = !name.ToUpper().Equals("META-INF/");
             if (!skip) {
                metaInfIndex = index;
@@ -87,20 +87,20 @@ namespace ceo190K {
          if (!skip) {
             // The manifest is inserted at the front first, so the META-INF folder inserted after
             // it ends up ahead of it in the entry list.
-            O.m(0,new Vus());
-            ((Vus)O.m(0)).B("META-INF/MANIFEST.MF");
-            ((Vus)O.m(0)).Z(this.manifest);
-            ((Vus)O.m(0)).K(32);
-            ((Vus)O.m(0)).j("");
+            O.m(0,new JarEntry());
+            ((JarEntry)O.m(0)).B("META-INF/MANIFEST.MF");
+            ((JarEntry)O.m(0)).Z(this.manifest);
+            ((JarEntry)O.m(0)).K(32);
+            ((JarEntry)O.m(0)).j("");
             manifestIndex = 0;
          }
          skip = !(metaInfIndex==-1);
          if (!skip) {
-            O.m(0,new Vus());
-            ((Vus)O.m(0)).B("META-INF/");
-            ((Vus)O.m(0)).Z("");
-            ((Vus)O.m(0)).K(16);
-            ((Vus)O.m(0)).j("");
+            O.m(0,new JarEntry());
+            ((JarEntry)O.m(0)).B("META-INF/");
+            ((JarEntry)O.m(0)).Z("");
+            ((JarEntry)O.m(0)).K(16);
+            ((JarEntry)O.m(0)).j("");
             // Inserting the folder at index 0 shifted the manifest down by one, so its index must
             // follow.
             manifestIndex++;
@@ -109,12 +109,12 @@ namespace ceo190K {
          // text, the existing content is left alone.
          skip = this.manifest.Equals("");
          if (!skip) {
-            ((Vus)O.m(manifestIndex)).Z(this.manifest);
+            ((JarEntry)O.m(manifestIndex)).Z(this.manifest);
          }
          this.writeMetaInfDirectory = true;
          // This is checked after the text above has been applied, so a default manifest is written
          // only when the entry still has no content.
-         writeDefaultManifest = ((Vus)O.m(manifestIndex)).iK().Equals("");
+         writeDefaultManifest = ((JarEntry)O.m(manifestIndex)).iK().Equals("");
          base.ld();
       }
       public override void lM() {
@@ -124,20 +124,20 @@ namespace ceo190K {
          this.manifest = "";
          int index = 0;
          while(index<O.u()) {
-            String name = ((Vus)O.m(index)).r().ToUpper();
+            String name = ((JarEntry)O.m(index)).r().ToUpper();
             // Manifest names are matched without regard to case and with or without a leading
             // slash; only the first match is read.
             bool skip = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF");
             if (!skip) {
-               this.manifest = ((Vus)O.m(index)).iK();
+               this.manifest = ((JarEntry)O.m(index)).iK();
                break;
             }
             index++;
          }
       }
-      protected internal override void Ft(int index,VCs output) {
-         String name = ((Vus)O.m(index)).r().ToUpper();
-         VCI entry;
+      protected internal override void Ft(int index,ZipArchiveWriter output) {
+         String name = ((JarEntry)O.m(index)).r().ToUpper();
+         ZipEntryHeader entry;
          byte[] content;
          // Both flags are cleared on first use, so the folder and the default manifest are each
          // written at most once per run.
@@ -149,7 +149,7 @@ namespace ceo190K {
                bool[] flags = new bool[1];
                A(entryIndex,flags);
                this.writeMetaInfDirectory = false;
-               entry = new VCI("META-INF/");
+               entry = new ZipEntryHeader("META-INF/");
                // The folder entry carries the Java archive signature bytes set up in InitJarMagic.
                entry.PP(jarMagic);
                entry.T(8);
@@ -169,7 +169,7 @@ namespace ceo190K {
                bool[] flags = new bool[1];
                A(entryIndex,flags);
                writeDefaultManifest = false;
-               entry = new VCI("META-INF/MANIFEST.MF");
+               entry = new ZipEntryHeader("META-INF/MANIFEST.MF");
                entry.T(8);
                entry.mQ();
                output.gd(entry);
@@ -183,7 +183,7 @@ namespace ceo190K {
          base.Ft(index,output);
       }
       protected internal override void wl(int index) {
-         String name = ((Vus)O.m(index)).r().ToUpper();
+         String name = ((JarEntry)O.m(index)).r().ToUpper();
          // A manifest entry is produced from the stored manifest text rather than through the base
          // path, unless that text is empty or chi is set.
          bool useBase = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF") || this.manifest.Equals("")||chi;
@@ -204,8 +204,8 @@ namespace ceo190K {
             p("UTF-8");
       }
    }
-   internal sealed class Vus:VAF{
-      public Vus():
+   internal sealed class JarEntry:ZipEntry{
+      public JarEntry():
       base() {}
    }
 }
