@@ -7,7 +7,7 @@ namespace Exchange.Tests {
 	public class RestrictionTests {
 		private static string Restriction(string where, OperationItem view) {
 			SqlParser query = SqlParser.Parse("SELECT * FROM [Calendar] WHERE " + where);
-			CP columns = new CP(new ExchangeDataConnection().GetColumns(null, null, "Calendar"));
+			TableColumns columns = new TableColumns(new ExchangeDataConnection().GetColumns(null, null, "Calendar"));
 			return new EwsRestrictionBuilder(query.GetStatement(), columns, query.GetStatementType(), false).B(view);
 		}
 

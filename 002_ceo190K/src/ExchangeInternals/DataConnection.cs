@@ -223,8 +223,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The columns of a table, or of every table when none is named.</summary>
-		internal CP mv(string catalog, string schema, string table) {
-			return new CP(J(catalog, schema, table, null));
+		internal TableColumns mv(string catalog, string schema, string table) {
+			return new TableColumns(J(catalog, schema, table, null));
 		}
 
 		internal ColumnInfo[] J(string catalog, string schema, string table, Pq options) {

@@ -14,7 +14,7 @@ namespace ceo190K {
 		protected internal IDataConnection y;
 		protected internal SqlParser O;
 		protected internal string c = "";
-		protected internal CP djh = new CP();
+		protected internal TableColumns djh = new TableColumns();
 		protected internal EwsRestrictionBuilder U;
 		protected internal OperationItem r;
 		protected internal IOH e = new IOH();
@@ -32,7 +32,7 @@ namespace ceo190K {
 			}
 			SqlStatement statement = O.GetStatement();
 			c = statement.GetTableName();
-			djh = new CP(y.GetColumns(null, null, c));
+			djh = new TableColumns(y.GetColumns(null, null, c));
 			List<string> readOnly = new List<string>();
 			foreach (ColumnInfo column in djh.A()) {
 				if (column.GetIsReadonly()) {

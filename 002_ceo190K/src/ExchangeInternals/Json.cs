@@ -44,7 +44,7 @@ namespace ceo190K {
 		public void r() { children = new IOH(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
-		public void K(string indent, ItP builder, bool pretty) {
+		public void K(string indent, TextBuilder builder, bool pretty) {
 			bool container = kind == akk || kind == Q || children.u() > 0;
 			if (!container) {
 				if (value == null) {

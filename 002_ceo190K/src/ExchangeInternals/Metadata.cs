@@ -372,20 +372,20 @@ namespace ceo190K {
 	/// lower-case table name).
 	/// </summary>
 	internal sealed class YI {
-		private INq<string, CP> tables = new INq<string, CP>();
+		private INq<string, TableColumns> tables = new INq<string, TableColumns>();
 
 		public YI(ExchangeDataConnection connection) { }
 
-		public void m(SqlParser parser, INq<string, CP> tableColumns) {
+		public void m(SqlParser parser, INq<string, TableColumns> tableColumns) {
 			tables = tableColumns;
 		}
 
 		/// <summary>Whether the table (or, unnamed, the query's one table) has the column.</summary>
 		public bool H(string table, string column) {
-			CP columns = table == null ? null : tables.E(table.ToLower());
+			TableColumns columns = table == null ? null : tables.E(table.ToLower());
 			if (columns == null) {
 				foreach (DictionaryEntry entry in tables) {
-					columns = (CP)entry.Value;
+					columns = (TableColumns)entry.Value;
 					break;
 				}
 			}
@@ -401,7 +401,7 @@ namespace ceo190K {
 		private readonly YI resolver;
 		private readonly string table;
 
-		public KP(ExchangeDataConnection connection, YI resolver, string catalog, string schema, string table, INq<string, CP> tableColumns) {
+		public KP(ExchangeDataConnection connection, YI resolver, string catalog, string schema, string table, INq<string, TableColumns> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
@@ -431,7 +431,7 @@ namespace ceo190K {
 	internal sealed class qg : IResultSet {
 		private readonly ItemResultSet rows;
 
-		public qg(INb<OperationItem> rows, SqlQueryStatement statement, ExchangeDataConnection connection, CP columns) {
+		public qg(INb<OperationItem> rows, SqlQueryStatement statement, ExchangeDataConnection connection, TableColumns columns) {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {

@@ -26,7 +26,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Adds an item to a comma list once (seen keeps the items added; null adds always).</summary>
-		public static void V(string item, ItP builder, INb<string> seen) {
+		public static void V(string item, TextBuilder builder, INb<string> seen) {
 			if (seen != null && seen.Contains(item)) {
 				return;
 			}
@@ -174,7 +174,7 @@ namespace ceo190K {
 		/// </summary>
 		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
-			ItP props = new ItP();
+			TextBuilder props = new TextBuilder();
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
@@ -190,7 +190,7 @@ namespace ceo190K {
 		/// leaving out the key on an update; metadata text, when given, closes the object.
 		/// </summary>
 		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
-			ItP props = new ItP();
+			TextBuilder props = new TextBuilder();
 			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
 				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
 			}
@@ -234,7 +234,7 @@ namespace ceo190K {
 		private static string Json(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string name = indent + Quote(property.f) + ": ";
 			if (property.T != null && property.T.Count > 0) {
-				ItP children = new ItP();
+				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
 					children.lq(children.T() > 0 ? ",\r\n" : "").lq(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
@@ -263,7 +263,7 @@ namespace ceo190K {
 		private static string Xml(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string type = property.h ?? "";
 			if (property.T != null && property.T.Count > 0) {
-				ItP children = new ItP();
+				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
 					children.lq(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}

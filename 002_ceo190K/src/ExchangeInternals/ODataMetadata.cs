@@ -4,7 +4,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		private static ExchangeDataConnection Connection(OperationContext context) {
 			return (ExchangeDataConnection)context.nn("connection");
 		}
@@ -33,20 +33,20 @@ namespace ceo190K {
 			return connection.GetColumns(null, null, table);
 		}
 
-		public static CP p(IDataConnection connection, string table) {
-			return new CP(j(connection, table));
+		public static TableColumns p(IDataConnection connection, string table) {
+			return new TableColumns(j(connection, table));
 		}
 
-		public static CP u(IDataConnection connection, string catalog, string schema, string table) {
-			return new CP(connection.GetColumns(catalog, schema, table));
+		public static TableColumns u(IDataConnection connection, string catalog, string schema, string table) {
+			return new TableColumns(connection.GetColumns(catalog, schema, table));
 		}
 
 		public static ColumnInfo[] X(OperationContext context, string catalog, string schema, string table) {
 			return Connection(context).GetColumns(catalog, schema, table);
 		}
 
-		public static CP J(OperationContext context, string catalog, string schema, string table) {
-			return new CP(X(context, catalog, schema, table));
+		public static TableColumns J(OperationContext context, string catalog, string schema, string table) {
+			return new TableColumns(X(context, catalog, schema, table));
 		}
 
 		/// <summary>The value the criteria gives a column (column = value), or null.</summary>
@@ -229,7 +229,7 @@ namespace ceo190K {
 		}
 	}
 
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>The values an = or IN on the column gives in the criteria (at most max).</summary>
 		public static void H(SqlConditionNode criteria, INb<string> values, string column, int max) {
 			foreach (SqlExpression value in u(criteria, column)) {

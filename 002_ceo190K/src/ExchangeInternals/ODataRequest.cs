@@ -96,7 +96,7 @@ namespace ceo190K {
 		/// href(name=key,...) of the key columns, their values from the row or the value given.
 		/// </summary>
 		protected internal virtual string l(INq<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
-			ItP builder = new ItP();
+			TextBuilder builder = new TextBuilder();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
 				return row.nX("id");
@@ -111,7 +111,7 @@ namespace ceo190K {
 					keys.Add(new string[] { name, AL.tN(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
-				foreach (ColumnInfo column in ms.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+				foreach (ColumnInfo column in QueryHelpers.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
 					if (!AL.tH(column.GetExtraInfo("other:internalkey"), false)) continue;
 					string name = AL.tN(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
 					keys.Add(new string[] { name, AL.tN(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
@@ -223,7 +223,7 @@ namespace ceo190K {
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
 		public static string A(string baseUrl, string tableName, OperationContext context, bool strict) {
 			string url = baseUrl + tableName;
-			TableInfo table = ms.Y(context, tableName, strict);
+			TableInfo table = QueryHelpers.Y(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
 			if (!AL.fM(href)) {
 				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;
@@ -245,7 +245,7 @@ namespace ceo190K {
 				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
 				keys.tk(key.Name, key);
-				if (AL.fM(ms.Tv(statement.GetCriteria(), key.Name))) {
+				if (AL.fM(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
 					}
@@ -257,7 +257,7 @@ namespace ceo190K {
 
 		/// <summary>The next page a response names in its headers (the request's header names and values, as name=value on the full URL).</summary>
 		public static string L(OperationItem request, OperationItem response) {
-			ItP query = new ItP();
+			TextBuilder query = new TextBuilder();
 			string url = "";
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
 				string responseValue = response.nX("responseheader:value#" + r);

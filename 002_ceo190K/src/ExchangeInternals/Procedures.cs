@@ -42,7 +42,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			ItP info = new ItP();
+			TextBuilder info = new TextBuilder();
 			info.lq("<mirorel:info                     desc='Adds an entity to Exchange.'>");
 			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
 			info.lq("<output name='ItemId'         desc='The id of the created item.' />");
@@ -88,7 +88,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			ItP info = new ItP();
+			TextBuilder info = new TextBuilder();
 			info.lq("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
 			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
 			info.lq("<output name='@affectedrows'  desc='The number of items deleted.' />");

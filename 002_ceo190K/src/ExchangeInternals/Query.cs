@@ -41,10 +41,10 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class CP : KListing<ColumnInfo>, CN<ColumnInfo> {
-		public CP() : base(null) { }
+	internal class TableColumns : KListing<ColumnInfo>, CN<ColumnInfo> {
+		public TableColumns() : base(null) { }
 
-		public CP(ColumnInfo[] columns) : base(columns) { }
+		public TableColumns(ColumnInfo[] columns) : base(columns) { }
 
 		public ColumnInfo[] A() {
 			return items.ToArray();
@@ -86,13 +86,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>Helpers over the parsed statement and the table metadata.</summary>
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>
 		/// Reads the column name and the compared value of one criteria into column and value. The
 		/// column may stand on either side; an IN list gives its values joined by "||". False when
 		/// the criteria does not compare a column with values.
 		/// </summary>
-		public static bool l(SqlCriteria criteria, Xu column, Xu value, CP cache, ComparisonType comparison, string dateFormat) {
+		public static bool l(SqlCriteria criteria, Xu column, Xu value, TableColumns cache, ComparisonType comparison, string dateFormat) {
 			SqlExpression left = criteria.GetLeft();
 			SqlExpression right = criteria.GetRight();
 			if (!(left is SqlColumn) && right is SqlColumn) {
@@ -212,7 +212,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
-		public static ColumnInfo A(string name, CP cache) {
+		public static ColumnInfo A(string name, TableColumns cache) {
 			ColumnInfo column = cache.r(name);
 			if (column == null) {
 				throw new OperationException("ExchangeError", "Unknown column [" + name + "].");

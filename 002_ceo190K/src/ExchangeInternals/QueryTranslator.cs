@@ -18,13 +18,13 @@ namespace ceo190K {
 	/// name or a literal's value, null for NULL), its column (T) and, for an IN list, its values (l).
 	/// </summary>
 	internal class Xs {
-		public ms.Gl D;
+		public QueryHelpers.Gl D;
 		public string C;
 		public ColumnInfo T;
 		public INb<string> l;
 	}
 
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>The kinds of a comparison's side.</summary>
 		internal enum Gl { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 

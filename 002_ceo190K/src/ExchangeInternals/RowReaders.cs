@@ -29,8 +29,8 @@ namespace ceo190K {
 		public static int aks = 1;
 		protected internal OperationContext settings;
 		protected internal readonly JsonEventReader parser = new JsonEventReader();
-		protected internal ItP aio = new ItP();
-		protected internal ItP u = new ItP();
+		protected internal TextBuilder aio = new TextBuilder();
+		protected internal TextBuilder u = new TextBuilder();
 		protected internal IOj aik = new IOj();
 		protected internal IOH ail = new IOH();
 		protected internal bool aja = true;

@@ -9,11 +9,11 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's string builder: lq appends and returns the builder, T is the length, f reads one char.
 	/// </summary>
-	internal class ItP {
+	internal class TextBuilder {
 		private readonly StringBuilder text = new StringBuilder();
-		public ItP() { }
-		public ItP(string value) { text.Append(value); }
-		public ItP lq(object value) { text.Append(value); return this; }
+		public TextBuilder() { }
+		public TextBuilder(string value) { text.Append(value); }
+		public TextBuilder lq(object value) { text.Append(value); return this; }
 		/// <summary>Replaces the text.</summary>
 		internal void Set(string value) { text.Clear().Append(value); }
 		public int T() { return text.Length; }
@@ -21,15 +21,15 @@ namespace ceo190K {
 		/// <summary>Cuts the text to a length (0 empties it).</summary>
 		public void E(int length) { text.Length = length; }
 		/// <summary>Inserts text at a place.</summary>
-		public ItP yM(int index, string value) { text.Insert(index, value); return this; }
+		public TextBuilder yM(int index, string value) { text.Insert(index, value); return this; }
 		/// <summary>The place where the text last holds a value, or -1.</summary>
 		public int N(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Removes the characters from begin to end (end excluded).</summary>
-		public ItP C(int begin, int end) { text.Remove(begin, end - begin); return this; }
+		public TextBuilder C(int begin, int end) { text.Remove(begin, end - begin); return this; }
 		/// <summary>The place where the text first holds a value, or -1.</summary>
 		public int D(string value) { return text.ToString().IndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Replaces the characters from begin to end (end excluded) with a value.</summary>
-		public ItP B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
+		public TextBuilder B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 
@@ -43,7 +43,7 @@ namespace ceo190K {
 		public static string V(string value, int begin, int end) {
 			return value.Substring(begin, end - begin);
 		}
-		public static string C(ItP value, int begin, int end) {
+		public static string C(TextBuilder value, int begin, int end) {
 			return V(value.ToString(), begin, end);
 		}
 		/// <summary>Splits on a separator text.</summary>
@@ -150,7 +150,7 @@ namespace ceo190K {
 		/// Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); when it holds
 		/// none, builder (when given) is set to the plain name the pattern stands for.
 		/// </summary>
-		public static bool WW(string pattern, ItP builder) {
+		public static bool WW(string pattern, TextBuilder builder) {
 			StringBuilder plain = new StringBuilder();
 			bool wildcard = false;
 			string text = pattern ?? "";

@@ -502,7 +502,7 @@ namespace ceo190K {
                 } else if (sqlCriteria.GetLeft() is SqlGeneralColumn && sqlCriteria.GetRight() is SqlExpressionList) {
                     columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
                     var listValues = new INb<string>();
-                    ms.H(sqlCriteria, listValues, columnName, -1);
+                    QueryHelpers.H(sqlCriteria, listValues, columnName, -1);
                     if (listValues.f() == 1) {
                         value = listValues.FP(0);
                     }

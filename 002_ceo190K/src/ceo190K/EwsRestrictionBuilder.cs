@@ -22,13 +22,13 @@ namespace ceo190K
 
 		private EvdeFen.Sql.SqlStatement statement = null;
 
-		private CP cache = null;
+		private TableColumns cache = null;
 
 		private INb<string> fieldNames = new INb<string>();
 
 		private INb<string> fieldValues = new INb<string>();
 
-		public EwsRestrictionBuilder(EvdeFen.Sql.SqlStatement statement, CP cache, StatementType type, bool skipUnsupported)
+		public EwsRestrictionBuilder(EvdeFen.Sql.SqlStatement statement, TableColumns cache, StatementType type, bool skipUnsupported)
 		{
 			this.statement = statement;
 			this.cache = cache;
@@ -55,7 +55,7 @@ namespace ceo190K
 
 		public string G()
 		{
-			ItP tP = new ItP();
+			TextBuilder tP = new TextBuilder();
 			if ((this.statementType == StatementType.SELECT || this.statementType == StatementType.UPDATE || this.statementType == StatementType.DELETE) && this.statement.GetCriteria() != null)
 			{
 				this.BuildParentFolderIds(this.statement.GetCriteria(), tP, this.statement.GetColumns());
@@ -69,7 +69,7 @@ namespace ceo190K
 
 		public string p()
 		{
-			ItP tP = new ItP();
+			TextBuilder tP = new TextBuilder();
 			if (this.statement.GetColumns() != null)
 			{
 				this.BuildColumnValues(tP, this.statement.GetColumns(), this.fieldNames, this.fieldValues);
@@ -147,7 +147,7 @@ namespace ceo190K
 			}
 			else
 			{
-				ItP tP = new ItP();
+				TextBuilder tP = new TextBuilder();
 				if (this.statementType == StatementType.UPDATE)
 				{
 					this.BuildChangeKey("ITEM", this.statement.GetCriteria(), tP);
@@ -163,7 +163,7 @@ namespace ceo190K
 
 		public string m()
 		{
-			ItP tP = new ItP();
+			TextBuilder tP = new TextBuilder();
 			if (this.statementType == StatementType.UPDATE && this.statement.GetColumns() != null)
 			{
 				this.BuildColumnValues(tP, this.statement.GetColumns(), this.fieldNames, this.fieldValues);
@@ -183,7 +183,7 @@ namespace ceo190K
 
 		public string u()
 		{
-			ItP tP = new ItP();
+			TextBuilder tP = new TextBuilder();
 			if (this.statement != null)
 			{
 				SqlSelectStatement sqlSelectStatement = (SqlSelectStatement)this.statement;
@@ -242,7 +242,7 @@ namespace ceo190K
 			}
 			else
 			{
-				ItP tP = new ItP();
+				TextBuilder tP = new TextBuilder();
 				if (this.statementType == StatementType.UPDATE)
 				{
 					this.BuildChangeKey("FOLDER", this.statement.GetCriteria(), tP);
@@ -258,7 +258,7 @@ namespace ceo190K
 
 		public string B(OperationItem restriction)
 		{
-			ItP tP = new ItP();
+			TextBuilder tP = new TextBuilder();
 			this.hasCalendarStart = false;
 			this.hasCalendarEnd = false;
 			if (this.statement.GetCriteria() != null)
@@ -268,7 +268,7 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		private void BuildColumnValues(ItP output, SqlCollection<SqlColumn> columns, INb<string> fieldNameSetter, INb<string> valueSetter)
+		private void BuildColumnValues(TextBuilder output, SqlCollection<SqlColumn> columns, INb<string> fieldNameSetter, INb<string> valueSetter)
 		{
 			string text = "";
 			string text2 = "";
@@ -332,7 +332,7 @@ namespace ceo190K
 			output.lq(text2);
 		}
 
-		private bool BuildParentFolderIds(SqlExpression condition, ItP output, SqlCollection<SqlColumn> values)
+		private bool BuildParentFolderIds(SqlExpression condition, TextBuilder output, SqlCollection<SqlColumn> values)
 		{
 			bool result = false;
 			if (condition != null)
@@ -342,7 +342,7 @@ namespace ceo190K
 					SqlCondition sqlCondition = (SqlCondition)condition;
 					bool flag = this.BuildParentFolderIds(sqlCondition.GetLeft(), output, values);
 					bool flag2 = this.BuildParentFolderIds(sqlCondition.GetRight(), output, values);
-					ItP tP = null;
+					TextBuilder tP = null;
 					if (flag)
 					{
 						tP = output;
@@ -368,7 +368,7 @@ namespace ceo190K
 					{
 						Xu xu = new Xu();
 						Xu xu2 = new Xu();
-						if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+						if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 						{
 							result = false;
 						}
@@ -428,7 +428,7 @@ namespace ceo190K
 			return result;
 		}
 
-		private bool BuildRestriction(SqlExpression condition, ItP output, OperationItem restriction)
+		private bool BuildRestriction(SqlExpression condition, TextBuilder output, OperationItem restriction)
 		{
 			bool result = false;
 			if (condition is SqlCondition)
@@ -437,9 +437,9 @@ namespace ceo190K
 				// With SupportEnhancedSQL, only the sides of an AND bound the calendar view and an OR of a side left out is not sent (the rest of the query applies it).
 				bool and = !this.enhancedSql || sqlCondition.GetLogicOp() == SqlLogicalOperator.And;
 				OperationItem view = and ? restriction : null;
-				ItP tP = new ItP();
+				TextBuilder tP = new TextBuilder();
 				bool flag = this.BuildRestriction(sqlCondition.GetLeft(), tP, view);
-				ItP tP2 = new ItP();
+				TextBuilder tP2 = new TextBuilder();
 				bool flag2 = this.BuildRestriction(sqlCondition.GetRight(), tP2, view);
 				if (flag && flag2)
 				{
@@ -473,7 +473,7 @@ namespace ceo190K
 				}
 				else
 				{
-					ItP tP3 = null;
+					TextBuilder tP3 = null;
 					if (flag)
 					{
 						tP3 = tP;
@@ -514,7 +514,7 @@ namespace ceo190K
 				{
 					Xu xu = new Xu();
 					Xu xu2 = new Xu();
-					if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -714,7 +714,7 @@ namespace ceo190K
 			return result;
 		}
 
-		private bool BuildChangeKey(string kind, SqlExpression condition, ItP output)
+		private bool BuildChangeKey(string kind, SqlExpression condition, TextBuilder output)
 		{
 			bool result = false;
 			string a = kind.Equals("ITEM") ? "itemchangekey" : "folderchangekey";
@@ -723,7 +723,7 @@ namespace ceo190K
 				SqlCondition sqlCondition = (SqlCondition)condition;
 				bool flag = this.BuildChangeKey(kind, sqlCondition.GetLeft(), output);
 				bool flag2 = this.BuildChangeKey(kind, sqlCondition.GetRight(), output);
-				ItP tP = null;
+				TextBuilder tP = null;
 				if (flag)
 				{
 					tP = output;
@@ -749,7 +749,7 @@ namespace ceo190K
 				{
 					Xu xu = new Xu();
 					Xu xu2 = new Xu();
-					if (!ms.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -817,7 +817,7 @@ namespace ceo190K
 		private string GetColumnDataType(SqlColumn column)
 		{
 			string result = "";
-			ColumnInfo columnInfo = ms.A(column.GetColumnName(), this.cache);
+			ColumnInfo columnInfo = QueryHelpers.A(column.GetColumnName(), this.cache);
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
 			if (AL.fM(result))
 			{
@@ -839,7 +839,7 @@ namespace ceo190K
 			return value;
 		}
 
-		/// <summary>The operator of a comparison as read with its column first (ms.l puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
+		/// <summary>The operator of a comparison as read with its column first (QueryHelpers.l puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
 		private static ComparisonType Mirrored(SqlCriteria criteria)
 		{
 			ComparisonType comparison = criteria.GetOperator();

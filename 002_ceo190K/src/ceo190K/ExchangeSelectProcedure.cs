@@ -582,7 +582,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
     includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);
     
-    ItP ids=new ItP();
+    TextBuilder ids=new TextBuilder();
     string idColumn="itemid@id";
     string itemids="";
     // At most `limit` ids are kept when a limit is set. Rows with an empty id do not use up the
@@ -618,7 +618,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
   
   public string c(){
-    ItP info=new ItP();
+    TextBuilder info=new TextBuilder();
     info.lq("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
     info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
     info.lq("<output name='id'             desc='Id of the returned entity.' />");

@@ -61,7 +61,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
   
   public string c(){
-    ItP info=new ItP();
+    TextBuilder info=new TextBuilder();
     info.lq("<mirorel:info                     desc='Updates an entity in Exchange.'>");
     info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
     info.lq("<output name='*'              desc='Entities may be returned with many values.' />");

@@ -40,7 +40,7 @@ namespace ceo190K {
     }
 
     public string c() {
-      ItP mirorelEntity = new ItP();
+      TextBuilder mirorelEntity = new TextBuilder();
 
       mirorelEntity.lq("<mirorel:info               desc='Lists the entities in OData.'>");
       mirorelEntity.lq("<input name='*'         desc='There may be several inputs.' />");
@@ -113,9 +113,9 @@ namespace ceo190K {
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
       dju = djv.GetStatement().GetTableName();
-      i = ms.p(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
+      i = QueryHelpers.p(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
 
-      C = ms.p(connection, dju);
+      C = QueryHelpers.p(connection, dju);
       LoadUserAndGroup(input);
 
       djw = GraphHelpers.E(connection, dju);
@@ -136,7 +136,7 @@ namespace ceo190K {
       return null;
     }
     public string D(string tableName) {
-      ItP mirorelEntity = new ItP();
+      TextBuilder mirorelEntity = new TextBuilder();
       if (AL.tS(tableName, "EventInstances")) {
         mirorelEntity.lq("StartDateTime=");
         mirorelEntity.lq(AI.p(s.E("start_datetime"), false, true).yj(""));
@@ -219,19 +219,19 @@ namespace ceo190K {
       string result = "";
 
       string entityId = V(dju);
-      if (djw != null && AL.fM(ms.Tv(djv.GetSelect().GetCriteria(),
+      if (djw != null && AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
           djw.GetColumnName())) == false) {
         referencedColumns.Add(djw.GetColumnName());
         if (AL.j(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
           result = i.GetExtraInfo("other:ExpansionUrl")
             .Replace("{" + djw.GetColumnName() + "}",
-              ms.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
+              QueryHelpers.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
 
           hrefType = "entityhref";
           useHref = true;
         }
       } else if (djw != null &&
-        AL.fM(ms.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
+        AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
         AL.tH(i.GetExtraInfo("other:requiredReferenceId"), false)) {
         throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
@@ -280,8 +280,8 @@ namespace ceo190K {
     }
     private string BuildUpdatePath() {
       if (AL.fM(recordId)) {
-        if (AL.fM(ms.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
-          recordId = ms.Tv(djv.GetStatement().GetCriteria(), "Id");
+        if (AL.fM(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
+          recordId = QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id");
         } else {
           throw GraphResources.K("500", "Column {0} is required", "Id");
         }
@@ -291,7 +291,7 @@ namespace ceo190K {
       return result;
     }
 
-    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, ItP builder, INb<string> values) {
+    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, INb<string> values) {
       if (!(AL.fM(column.GetExtraInfo("References")) && AL.fM(column.GetReference()))) {
         return;
       }
@@ -309,8 +309,8 @@ namespace ceo190K {
       }
 
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
-        userId = ms.Tv(djv.GetSelect().GetCriteria(), "UserId");
-        groupId = ms.Tv(djv.GetSelect().GetCriteria(), "GroupId");
+        userId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "UserId");
+        groupId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "GroupId");
       } else {
         userId = input.nU("userId");
         groupId = input.nU("groupId");
@@ -413,7 +413,7 @@ namespace ceo190K {
         if (theResult == false) {
           DependencyFilterDataAccess.eU qm = theTable.FP(0);
 
-          ItP sb = new ItP();
+          TextBuilder sb = new TextBuilder();
           if (AL.fM(qm.x)) {
             sb.lq("Select * From Dummy {4}");
           } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
@@ -580,7 +580,7 @@ namespace ceo190K {
         if (dke.ContainsKey(property.ToLower())
             || AL.fM(connection.GetConnectionProperty(property)) == false) {
           string value = AL.fM(connection.GetConnectionProperty(property))
-            ? ms.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
+            ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
 
           reference.S = "WHERE " + property + "='" + AL.tN(value, "").Replace("'", "''") + "'";
 
@@ -714,9 +714,9 @@ namespace ceo190K {
             INb<string> columnValues = new INb<string>();
 
             if (K > 0) {
-              ms.H(criteria, columnValues, theCol, K);
+              QueryHelpers.H(criteria, columnValues, theCol, K);
             } else {
-              ms.D(criteria, columnValues, theCol);
+              QueryHelpers.D(criteria, columnValues, theCol);
             }
 
             if (columnValues.f() > 0) {

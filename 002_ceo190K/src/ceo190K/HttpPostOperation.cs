@@ -35,7 +35,7 @@ namespace ceo190K {
 
 			string contentType = context.nU("contenttype");
 			string version = context.nU("version");
-			ItP body = new ItP();
+			TextBuilder body = new TextBuilder();
 			check = !AL.fM(postData);
 			if (!check) {
 				check = context.ni("paramname") <= 0;

@@ -307,7 +307,7 @@ namespace ceo190K
 		}
 
 		public override string ToString() {
-			ItP builder = new ItP();
+			TextBuilder builder = new TextBuilder();
 			for (int i = 0; i < rootNodes.u(); i++)
 				((VC) rootNodes.B(i)).K("", builder, J);
 			string result;

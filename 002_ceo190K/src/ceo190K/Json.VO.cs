@@ -43,7 +43,7 @@ namespace ceo190K {
 
 		private string lastText;
 
-		protected internal ItP U;
+		protected internal TextBuilder U;
 
 		private int[] lengthStack;
 

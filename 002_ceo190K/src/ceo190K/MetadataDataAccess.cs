@@ -141,7 +141,7 @@ namespace ceo190K {
 
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
 		{
-			CP metadata;
+			TableColumns metadata;
 
 			bool condition = AL.tS("sys_catalogs", table);
 			if (condition)
@@ -316,7 +316,7 @@ namespace ceo190K {
 			}
 			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
 			EvdeFen.Sql.SqlTable table = select.GetTable();
-			INq<string, CP> tableMetadata = new INq<string, CP>();
+			INq<string, TableColumns> tableMetadata = new INq<string, TableColumns>();
 			condition = table != null && !AL.fM(table.GetName());
 			if (condition)
 			{
@@ -325,7 +325,7 @@ namespace ceo190K {
 				if (condition)
 				{
 					// The metadata is keyed by the lower-cased table name as written in the query.
-					tableMetadata.tk(select.GetTableName().ToLower(), new CP(columns));
+					tableMetadata.tk(select.GetTableName().ToLower(), new TableColumns(columns));
 				}
 				YI resolver = new YI(this.dataConnection);
 				resolver.m(parser, tableMetadata);
@@ -351,7 +351,7 @@ namespace ceo190K {
 			this.schemaPattern = this.GetCriteriaValue(select, "SchemaName", parameters, true);
 			this.tablePattern = this.GetCriteriaValue(select, "TableName", parameters, true);
 			this.columnPattern = this.GetCriteriaValue(select, "ColumnName", parameters, true);
-			ItP buffer = new ItP();
+			TextBuilder buffer = new TextBuilder();
 			condition = this.schemaPattern == null;
 			if (condition)
 			{
@@ -871,11 +871,11 @@ namespace ceo190K {
 					// LastResultInfo set. If that set cannot be opened, the result is empty.
 					mH cache = this.dataConnection.L();
 					EvdeFen.Sql.IResultSet resultSet;
-					CP metadata;
+					TableColumns metadata;
 					try
 					{
 						resultSet = cache.A("LastResultInfo");
-						metadata = new CP(resultSet.GetMetadata());
+						metadata = new TableColumns(resultSet.GetMetadata());
 					}
 					catch (System.Exception)
 					{
@@ -1085,7 +1085,7 @@ namespace ceo190K {
 
 		private INb<OperationItem> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
 		{
-			CP columns = new CP();
+			TableColumns columns = new TableColumns();
 			bool condition = mode >= 2;
 			if (condition)
 			{
@@ -1114,7 +1114,7 @@ namespace ceo190K {
 				try
 				{
 					EvdeFen.Sql.ColumnInfo[] list = this.dataConnection.J(catalog, schema, table, options);
-					columns = new CP(list);
+					columns = new TableColumns(list);
 				}
 				catch (System.Exception ex)
 				{
@@ -1289,8 +1289,8 @@ namespace ceo190K {
 
 		private INb<OperationItem> GetPrimaryKeyRows(string catalog, string schema, string table)
 		{
-			CP columns = this.dataConnection.mv(catalog, schema, table);
-			CP keyColumns = new CP();
+			TableColumns columns = this.dataConnection.mv(catalog, schema, table);
+			TableColumns keyColumns = new TableColumns();
 			EvdeFen.Sql.ColumnInfo[] list = columns.A();
 			for (int i = 0; i < list.Length; i++)
 			{
@@ -1501,7 +1501,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		private CP GetCatalogsMetadata()
+		private TableColumns GetCatalogsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1522,11 +1522,11 @@ namespace ceo190K {
 					}
 				}
 			}
-			CP result = new CP(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetSchemasMetadata()
+		private TableColumns GetSchemasMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1539,11 +1539,11 @@ namespace ceo190K {
 					schemasColumns.Add(KC.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetTablesViewsMetadata()
+		private TableColumns GetTablesViewsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1580,11 +1580,11 @@ namespace ceo190K {
 					}
 				}
 			}
-			CP result = new CP(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetTablesMetadata()
+		private TableColumns GetTablesMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1611,11 +1611,11 @@ namespace ceo190K {
 					}
 				}
 			}
-			CP result = new CP(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetViewsMetadata()
+		private TableColumns GetViewsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1641,11 +1641,11 @@ namespace ceo190K {
 					}
 				}
 			}
-			CP result = new CP(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetInformationMetadata()
+		private TableColumns GetInformationMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1666,11 +1666,11 @@ namespace ceo190K {
 					informationColumns.Add(KC.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetTableColumnsMetadata()
+		private TableColumns GetTableColumnsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1682,11 +1682,11 @@ namespace ceo190K {
 					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
 				}
 			}
-			CP result = new CP(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetViewColumnsMetadata()
+		private TableColumns GetViewColumnsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1698,7 +1698,7 @@ namespace ceo190K {
 					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
 				}
 			}
-			CP result = new CP(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
@@ -1738,7 +1738,7 @@ namespace ceo190K {
 			}
 		}
 
-		private CP GetIdentityMetadata()
+		private TableColumns GetIdentityMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1753,11 +1753,11 @@ namespace ceo190K {
 					identityColumns.Add(KC.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetIndexesMetadata()
+		private TableColumns GetIndexesMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1778,11 +1778,11 @@ namespace ceo190K {
 					indexesColumns.Add(KC.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetProceduresMetadata()
+		private TableColumns GetProceduresMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1798,11 +1798,11 @@ namespace ceo190K {
 					proceduresColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetProcedureParametersMetadata()
+		private TableColumns GetProcedureParametersMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1828,11 +1828,11 @@ namespace ceo190K {
 					procedureParametersColumns.Add(KC.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetKeyColumnsMetadata()
+		private TableColumns GetKeyColumnsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1855,11 +1855,11 @@ namespace ceo190K {
 					keyColumnsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetForeignKeysMetadata()
+		private TableColumns GetForeignKeysMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1882,11 +1882,11 @@ namespace ceo190K {
 					foreignKeysColumns.Add(KC.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetConnectionPropsMetadata()
+		private TableColumns GetConnectionPropsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1907,11 +1907,11 @@ namespace ceo190K {
 					connectionPropsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetSqlInfoMetadata()
+		private TableColumns GetSqlInfoMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1924,11 +1924,11 @@ namespace ceo190K {
 					sqlInfoColumns.Add(KC.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetQueryStatsMetadata()
+		private TableColumns GetQueryStatsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1945,11 +1945,11 @@ namespace ceo190K {
 					queryStatsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetSyncStatusMetadata()
+		private TableColumns GetSyncStatusMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1971,11 +1971,11 @@ namespace ceo190K {
 				}
 			}
 
-			CP result = new CP(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
-		private CP GetOptionsMetadata()
+		private TableColumns GetOptionsMetadata()
 		{
 			lock (syncRoot)
 			{
@@ -1988,7 +1988,7 @@ namespace ceo190K {
 					optionsColumns.Add(KC.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			CP result = new CP(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			TableColumns result = new TableColumns(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 			return result;
 		}
 
@@ -2246,7 +2246,7 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("COUNT", this.IsSupported("count") ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierOpenQuote, "[")));
 			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierCloseQuote, "]")));
-			ItP operators = new ItP();
+			TextBuilder operators = new TextBuilder();
 			condition = GetSupportedOperators() != null;
 			if (condition)
 			{
@@ -2374,7 +2374,7 @@ namespace ceo190K {
 							condition = value is string[];
 							if (condition)
 							{
-								ItP joined = new ItP();
+								TextBuilder joined = new TextBuilder();
 								string[] items = (string[])value;
 								for (int j = 0; j < items.Length; j++)
 								{
@@ -2436,7 +2436,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				ItP joined = new ItP();
+				TextBuilder joined = new TextBuilder();
 				string[] items = AL.mt(functions, ',');
 				foreach (string item in items)
 				{
@@ -2463,7 +2463,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				ItP joined = new ItP();
+				TextBuilder joined = new TextBuilder();
 				string[] items = AL.mt(functions, ',');
 				foreach (string item in items)
 				{
@@ -2490,7 +2490,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				ItP joined = new ItP();
+				TextBuilder joined = new TextBuilder();
 				string[] items = AL.mt(functions, ',');
 				foreach (string item in items)
 				{
@@ -2640,7 +2640,7 @@ namespace ceo190K {
 		/// </summary>
 		private string[] GetCriteriaValues(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters)
 		{
-			EvdeFen.Sql.SqlExpression[] expressions = ms.u(statement.GetCriteria(), name);
+			EvdeFen.Sql.SqlExpression[] expressions = QueryHelpers.u(statement.GetCriteria(), name);
 			bool condition = expressions == null || expressions.Length == 0;
 			string[] result;
 			if (condition)
@@ -2655,7 +2655,7 @@ namespace ceo190K {
 					condition = jH.Q(expressions[i]);
 					if (condition)
 					{
-						EvdeFen.Sql.QueryParameter parameter = ms.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
+						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
 						condition = parameter == null;
 						if (condition)
 						{
@@ -2733,7 +2733,7 @@ namespace ceo190K {
 		private string EvaluateCriteria(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters, bool matchPattern)
 		{
 			bool condition;
-			EvdeFen.Sql.SqlExpression expression = ms.m(statement.GetCriteria(), name, matchPattern);
+			EvdeFen.Sql.SqlExpression expression = QueryHelpers.m(statement.GetCriteria(), name, matchPattern);
 			condition = expression == null;
 			string result;
 			if (condition)
@@ -2747,7 +2747,7 @@ namespace ceo190K {
 				{
 					// A parameter reference with no matching parameter fails with a 400 error
 					// instead of being treated as absent.
-					EvdeFen.Sql.QueryParameter parameter = ms.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
+					EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
 					condition = parameter == null;
 					if (condition)
 					{

@@ -26,19 +26,19 @@ namespace ceo190K {
                 ddx = ddd.eP("UseClientSidePaging", false);
             bool isNavigation = false;
             parser = (SqlParser)h.nn("query");
-            TableInfo table = ms.Y(h, parser.GetSelect().GetTableName(), true);
+            TableInfo table = QueryHelpers.Y(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
             if (AL.fM(ddt))
                 w.yh("entityset", entitySet = table.GetTableName());
             else
                 w.yh("entityset", entitySet = ddt);
-            ColumnInfo[] columns = ms.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
+            ColumnInfo[] columns = QueryHelpers.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
             if (AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
                 dda = false;
             }
             ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
-            ddq.Y(ms.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
+            ddq.Y(QueryHelpers.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
             ddq.j(W() + "");
             ddq.m(Vtd.K(ddd, X));
             ddq.B(Vtd.G(ddd, X));
@@ -174,8 +174,8 @@ namespace ceo190K {
             nextOffset = deb + 1;
             INb<ColumnInfo> keyColumns = new INb<ColumnInfo>();
             if (!dda) {
-                ItP keyNames = new ItP();
-                ItP keyTypes = new ItP();
+                TextBuilder keyNames = new TextBuilder();
+                TextBuilder keyTypes = new TextBuilder();
                 foreach (ColumnInfo column in columns) {
                     String columnName = ODataRequestBuilder.m(column);
                     if (column.GetIsKey() && !columnName.Equals("EvdeFen.Id")) {
@@ -389,7 +389,7 @@ namespace ceo190K {
             return url;
         }
         private static void MapColumns(OperationItem parameters, ColumnInfo[] columns, bool isNavigation) {
-            ItP collections = new ItP();
+            TextBuilder collections = new TextBuilder();
             // New mappings are appended after any existing elementmap entries, so the earlier
             // entries stay in place.
             int index = parameters.ns("elementmap:path");
@@ -440,7 +440,7 @@ namespace ceo190K {
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
-                String url = base.l(filters, ms.Y(query, parentName, false), W(), false, query.qa(), "");
+                String url = base.l(filters, QueryHelpers.Y(query, parentName, false), W(), false, query.qa(), "");
                 if (!AL.fM(url)) {
                     CollectParentKeys(columns, this.j, query.qa());
                     dda = useIdUrl;
@@ -479,7 +479,7 @@ namespace ceo190K {
                     if (query.nU(column.GetColumnName()) != null)
                         values.tk(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {
-                        String value = ms.Tv(criteria, column.GetColumnName());
+                        String value = QueryHelpers.Tv(criteria, column.GetColumnName());
                         if (!AL.fM(value))
                             values.tk(column.GetColumnName(), value);
                     }
@@ -488,7 +488,7 @@ namespace ceo190K {
         }
         protected internal virtual void m(TableInfo h) {
             if (!AL.fM(ddg)) {
-                CP columns = ms.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
+                TableColumns columns = QueryHelpers.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
                 for (int index = 0; index < columns.B(); index++) {
                     ColumnInfo column = columns.N(index);
                     if (column.GetDataType() == 6 && "Edm.DateTime".Equals(column.GetExtraInfo("other:internaldatatype")))
@@ -515,7 +515,7 @@ namespace ceo190K {
                 IOj values = (IOj)result.nc();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
                     values.j("count", values.p("odata:count"));
-                ms.TG(result, parser.GetStatement().GetColumns());
+                QueryHelpers.TG(result, parser.GetStatement().GetColumns());
             }
             pageIndex++;
             currentPage = nextPage;
@@ -567,7 +567,7 @@ namespace ceo190K {
         private String ResolveRabbitHole(string baseUrl, string link) {
             String[] parts = AL.OE(link, true, '|');
             parts[0] = parts[0].Substring(11);
-            ItP result = new ItP();
+            TextBuilder result = new TextBuilder();
             foreach (String part in parts) {
                 result.lq(result.T() > 0 ? "|" : "rabbithole=").lq(ResolveUrl(baseUrl, part));
             }

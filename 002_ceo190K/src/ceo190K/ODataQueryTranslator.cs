@@ -98,7 +98,7 @@ namespace ceo190K
             this.odataVersion = AL.C(value, this.odataVersion);
         }
 
-        public void Y(CP value)
+        public void Y(TableColumns value)
         {
             this.C = value;
         }
@@ -222,7 +222,7 @@ namespace ceo190K
             }
             else
             {
-                ItP builder = new ItP();
+                TextBuilder builder = new TextBuilder();
                 AppendTransformation(builder, "compute", this.applyParts.Compute);
                 if (!AL.fM(this.applyParts.Filter))
                 {
@@ -312,8 +312,8 @@ namespace ceo190K
         {
             INb<string> selected = new INb<string>();
             INb<string> unselected = new INb<string>();
-            ItP select = new ItP();
-            ItP compute = new ItP();
+            TextBuilder select = new TextBuilder();
+            TextBuilder compute = new TextBuilder();
             for (int index = 0; index < this.C.B(); index++)
             {
                 ColumnInfo column = this.C.N(index);
@@ -391,7 +391,7 @@ namespace ceo190K
         /// Adds a plain column to the select. Unknown columns, pseudo-columns, navigation columns
         /// and columns from other tables are ignored.
         /// </summary>
-        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, INb<string> selected, INb<string> unselected, ItP select)
+        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, INb<string> selected, INb<string> unselected, TextBuilder select)
         {
             SqlTable table = statement.GetResolvedTable(column.GetTableName());
             if (!((CN<ColumnInfo>)this.C).H(column.GetColumnName()))
@@ -426,9 +426,9 @@ namespace ceo190K
         /// </summary>
         private void BuildAggregates(SqlCollection<SqlColumn> columns)
         {
-            ItP aggregate = new ItP();
-            ItP aggregates = new ItP();
-            ItP compute = new ItP();
+            TextBuilder aggregate = new TextBuilder();
+            TextBuilder aggregates = new TextBuilder();
+            TextBuilder compute = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
                 aggregate.E(0);
@@ -467,7 +467,7 @@ namespace ceo190K
         /// part is appended first, and the column path is then inserted in front. A nested formula
         /// is inserted in front as its function text. COUNT(*) becomes "$count as Alias".
         /// </summary>
-        private void AppendAggregate(SqlFormulaColumn column, SqlFormulaColumn parent, ItP aggregate)
+        private void AppendAggregate(SqlFormulaColumn column, SqlFormulaColumn parent, TextBuilder aggregate)
         {
             string aggregateName = GetAggregateName(column, parent);
             if (IsInList(aggregateName, this.aggregateFunctions))
@@ -508,7 +508,7 @@ namespace ceo190K
         /// <summary>
         /// Nothing is inserted into an empty entry, so a column alone never forms an aggregate.
         /// </summary>
-        private void InsertAggregateColumn(SqlGeneralColumn column, ItP aggregate)
+        private void InsertAggregateColumn(SqlGeneralColumn column, TextBuilder aggregate)
         {
             string path = GetColumnPath(column, this.C, this.i);
             if (aggregate.T() > 0)
@@ -520,7 +520,7 @@ namespace ceo190K
         /// <summary>
         /// Walks formula arguments recursively so that every column a formula uses is selected.
         /// </summary>
-        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, INb<string> selected, INb<string> unselected, ItP select)
+        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, INb<string> selected, INb<string> unselected, TextBuilder select)
         {
             foreach (SqlExpression parameter in formula.GetParameters())
             {
@@ -618,7 +618,7 @@ namespace ceo190K
         /// and from version 4 on they go to the expand's nested $select. Navigation columns are
         /// never selected directly.
         /// </summary>
-        protected internal virtual void eq(ColumnInfo column, string columnName, ItP select, INb<string> selected)
+        protected internal virtual void eq(ColumnInfo column, string columnName, TextBuilder select, INb<string> selected)
         {
             if (this.dfe)
             {
@@ -659,7 +659,7 @@ namespace ceo190K
         /// </summary>
         private string BuildOrderBy(SqlQueryStatement statement)
         {
-            ItP orderBy = new ItP();
+            TextBuilder orderBy = new TextBuilder();
             INq<string, string> aliases = null;
             if (this.dfb)
             {
@@ -685,14 +685,14 @@ namespace ceo190K
         /// column sort. The aliases map is only built when dfb is set, and aggregate sort keys
         /// depend on it.
         /// </summary>
-        public static string U(SqlOrderSpec spec, CP columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, INq<string, string> aliases)
+        public static string U(SqlOrderSpec spec, TableColumns columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, INq<string, string> aliases)
         {
             string orderBy = null;
             if (spec.GetExpr() is SqlGeneralColumn)
             {
                 SqlGeneralColumn column = (SqlGeneralColumn)spec.GetExpr();
                 string columnName = column.GetColumnName();
-                ColumnInfo info = ms.A(columnName, columns);
+                ColumnInfo info = QueryHelpers.A(columnName, columns);
                 if (!AL.tH(info.GetExtraInfo("other:iscollection"), false) && !AL.tH(info.GetExtraInfo("other:isnavigation"), false) && AL.tH(info.GetExtraInfo("other:supportsorderby"), true))
                 {
                     string path = GetColumnPath(column, columns, navigationPath);
@@ -704,7 +704,7 @@ namespace ceo190K
             }
             else if ((spec.GetExpr() is SqlFormulaColumn) && m((SqlFormulaColumn)spec.GetExpr(), functions))
             {
-                ItP key = new ItP();
+                TextBuilder key = new TextBuilder();
                 j((SqlFormulaColumn)spec.GetExpr(), key);
                 if (aliases != null && aliases.ContainsKey(key.ToString()))
                 {
@@ -724,7 +724,7 @@ namespace ceo190K
             string expand = "";
             if (!AL.fM(this.i))
             {
-                ItP options = new ItP();
+                TextBuilder options = new TextBuilder();
                 if (this.dev.m.T() > 0)
                 {
                     options.lq("$select=" + this.dev.m);
@@ -748,8 +748,8 @@ namespace ceo190K
         /// </summary>
         public virtual string PR(SqlQueryStatement statement)
         {
-            ItP filter = new ItP();
-            ItP rawFilter = new ItP();
+            TextBuilder filter = new TextBuilder();
+            TextBuilder rawFilter = new TextBuilder();
             if (this.dfe)
             {
                 this.keyLookup.KeyValues = null;
@@ -789,8 +789,8 @@ namespace ceo190K
         /// </summary>
         public bool Pv(SqlQueryStatement statement)
         {
-            ItP filter = new ItP();
-            ItP rawFilter = new ItP();
+            TextBuilder filter = new TextBuilder();
+            TextBuilder rawFilter = new TextBuilder();
             if (this.dfe)
             {
                 this.keyLookup.KeyValues = null;
@@ -830,13 +830,13 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual ODataQueryTranslator.ex V(ItP filter, ItP rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.ex V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
         {
             ODataQueryTranslator.ex result = ex.eval;
             if (expression is SqlCondition)
             {
                 SqlCondition condition = (SqlCondition)expression;
-                ItP left = new ItP();
+                TextBuilder left = new TextBuilder();
                 ODataQueryTranslator.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
                 SqlLogicalOperator logicOp = condition.GetLogicOp();
                 string separator = "";
@@ -854,9 +854,9 @@ namespace ceo190K
                     this.keyLookup.KeyValues = null;
                 }
 
-                ItP right = new ItP();
+                TextBuilder right = new TextBuilder();
                 ODataQueryTranslator.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
-                ItP combined = new ItP();
+                TextBuilder combined = new TextBuilder();
                 if (leftResult != ex.skipsql && left.T() > 0)
                 {
                     // Every piece is capped below 1000 characters. Text that would reach the cap
@@ -965,7 +965,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlValueExpression)
                     {
-                        leftOperand = (eM)ms.Z((SqlValueExpression)criteria.GetLeft(), (Xs)new eM());
+                        leftOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (Xs)new eM());
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
@@ -985,7 +985,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlValueExpression)
                     {
-                        rightOperand = (eM)ms.Z((SqlValueExpression)criteria.GetRight(), (Xs)new eM());
+                        rightOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (Xs)new eM());
                     }
                     else if (criteria.GetRight() is SqlFormulaColumn)
                     {
@@ -1000,7 +1000,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
                     {
-                        rightOperand = (eM)ms.Tm((SqlExpressionList)criteria.GetRight(), (Xs)new eM());
+                        rightOperand = (eM)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (Xs)new eM());
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
@@ -1025,12 +1025,12 @@ namespace ceo190K
                 // Records "key column = literal" pairs for a direct key lookup. The ContainsKey
                 // check means a second equality on the same key falls to the else branch and turns
                 // the lookup off, instead of overwriting the first value.
-                if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != ms.Gl.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
+                if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != QueryHelpers.Gl.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
                 {
                     this.keyLookup.KeyValues.tk(leftOperand.T, rightOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
-                else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != ms.Gl.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
+                else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != QueryHelpers.Gl.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
                 {
                     this.keyLookup.KeyValues.tk(rightOperand.T, leftOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
@@ -1072,11 +1072,11 @@ namespace ceo190K
                 {
                     result = ex.skipsql;
                 }
-                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == ms.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == ms.Gl.STRING_CONSTANT) || (rightOperand.D == ms.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == ms.Gl.STRING_CONSTANT)))
+                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT)))
                 {
                     string keyword = "";
                     string value = "";
-                    if (leftOperand.D == ms.Gl.KEYWORD_TABLE)
+                    if (leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE)
                     {
                         keyword = leftOperand.C;
                         value = rightOperand.C;
@@ -1093,7 +1093,7 @@ namespace ceo190K
                         rawFilter.lq(value);
                     }
                 }
-                else if (leftOperand.D == ms.Gl.KEYWORD_TABLE || rightOperand.D == ms.Gl.KEYWORD_TABLE)
+                else if (leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE || rightOperand.D == QueryHelpers.Gl.KEYWORD_TABLE)
                 {
                     result = ex.handled;
                 }
@@ -1118,7 +1118,7 @@ namespace ceo190K
                 // property in i. They can only be filtered when dfj allows a navigation path.
                 if (this.dfe)
                 {
-                    if (leftOperand.D == ms.Gl.MARK_FIELD)
+                    if (leftOperand.D == QueryHelpers.Gl.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName());
                         isBaseColumn = ODataRequestBuilder.x(column);
@@ -1146,7 +1146,7 @@ namespace ceo190K
                         }
                     }
 
-                    if (rightOperand.D == ms.Gl.MARK_FIELD)
+                    if (rightOperand.D == QueryHelpers.Gl.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetRight()).GetColumnName());
                         isBaseColumn = ODataRequestBuilder.x(column);
@@ -1187,7 +1187,7 @@ namespace ceo190K
                     // last '|' is kept, then everything before ".Edm." is taken. For example,
                     // "X|Ns.Kind.Edm.Int32" gives "Ns.Kind". String literals compared with such a
                     // column are formatted as that enum.
-                    if (leftOperand.D == ms.Gl.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
+                    if (leftOperand.D == QueryHelpers.Gl.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = leftOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1197,7 +1197,7 @@ namespace ceo190K
 
                         enumType = ItW.V(enumType, 0, enumType.IndexOf(".Edm."));
                     }
-                    else if (rightOperand.D == ms.Gl.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
+                    else if (rightOperand.D == QueryHelpers.Gl.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = rightOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1211,17 +1211,17 @@ namespace ceo190K
                     string text = "";
                     // A field operand with an empty name yields no text, and only an empty string
                     // is appended.
-                    if ((leftOperand.D != ms.Gl.MARK_FIELD || !leftOperand.C.Equals("")) && (rightOperand.D != ms.Gl.MARK_FIELD || !rightOperand.C.Equals("")))
+                    if ((leftOperand.D != QueryHelpers.Gl.MARK_FIELD || !leftOperand.C.Equals("")) && (rightOperand.D != QueryHelpers.Gl.MARK_FIELD || !rightOperand.C.Equals("")))
                     {
                         // IN and NOT IN expand into equalities joined by OR. For example, "Id IN
                         // (1,2)" becomes "(Id eq 1 or Id eq 2)", and NOT IN wraps the same list in
                         // "not(...)".
                         if (rightOperand.l != null && rightOperand.l.f() > 0)
                         {
-                            ItP alternatives = new ItP();
-                            if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                            TextBuilder alternatives = new TextBuilder();
+                            if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
                             {
-                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                             }
 
                             ItE<string> values = rightOperand.l.C();
@@ -1230,7 +1230,7 @@ namespace ceo190K
                                 while (values.MoveNext())
                                 {
                                     string value = values.Current;
-                                    string formatted = this.K(value, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                    string formatted = this.K(value, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                                     alternatives.lq(((alternatives.T() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
                                 }
                             }
@@ -1277,7 +1277,7 @@ namespace ceo190K
                                 // The lambda form needs the collection on the left, so the
                                 // operands are swapped and the comparison is mirrored. For
                                 // example, "5 gt Tags" becomes "Tags/any(x: x lt 5)".
-                                if (leftOperand.D != ms.Gl.MARK_FIELD)
+                                if (leftOperand.D != QueryHelpers.Gl.MARK_FIELD)
                                 {
                                     eM swap = rightOperand;
                                     rightOperand = leftOperand;
@@ -1306,7 +1306,7 @@ namespace ceo190K
                                 if (op.Equals("like"))
                                 {
                                     op = "eq";
-                                    if (rightOperand.D == ms.Gl.STRING_CONSTANT)
+                                    if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT)
                                     {
                                         string pattern = rightOperand.C;
                                         if (pattern.IndexOf('%') == 0)
@@ -1324,7 +1324,7 @@ namespace ceo190K
                                 }
 
                                 text = leftOperand.C + "/" + this.lambdaOperator + "(x: x " + op + " " + this
-                                    .K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "") + ")";
+                                    .K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "") + ")";
                             }
                         }
                         else if (op.Equals("like"))
@@ -1333,9 +1333,9 @@ namespace ceo190K
                             // locally.
                             if (this.dfh)
                             {
-                                if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                                if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
                                 {
-                                    leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                    leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                                 }
 
                                 text = this.BuildLikeFilter(leftOperand.C, rightOperand.C);
@@ -1357,9 +1357,9 @@ namespace ceo190K
                             }
                             else
                             {
-                                if (rightOperand.D == ms.Gl.STRING_CONSTANT || rightOperand.D == ms.Gl.NUMERIC_CONSTANT || rightOperand.D == ms.Gl.DATE_CONSTANT || rightOperand.D == ms.Gl.DATETIME_CONSTANT || rightOperand.D == ms.Gl.TIME_CONSTANT)
+                                if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT || rightOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATE_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
                                 {
-                                    rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                    rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                                 }
 
                                 text = leftOperand.C + " eq " + rightOperand.C;
@@ -1367,14 +1367,14 @@ namespace ceo190K
                         }
                         else
                         {
-                            if (leftOperand.D == ms.Gl.STRING_CONSTANT || leftOperand.D == ms.Gl.NUMERIC_CONSTANT || leftOperand.D == ms.Gl.DATE_CONSTANT || leftOperand.D == ms.Gl.DATETIME_CONSTANT || leftOperand.D == ms.Gl.TIME_CONSTANT)
+                            if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
                             {
-                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                             }
 
-                            if (rightOperand.D == ms.Gl.STRING_CONSTANT || rightOperand.D == ms.Gl.NUMERIC_CONSTANT || rightOperand.D == ms.Gl.DATE_CONSTANT || rightOperand.D == ms.Gl.DATETIME_CONSTANT || rightOperand.D == ms.Gl.TIME_CONSTANT)
+                            if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT || rightOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATE_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
                             {
-                                rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == ms.Gl.STRING_CONSTANT) ? enumType : "");
+                                rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                             }
 
                             text = leftOperand.C + " " + op + " " + rightOperand.C;
@@ -1468,7 +1468,7 @@ namespace ceo190K
 
             if (AL.fM(dataType))
             {
-                if (right.D == ms.Gl.NUMERIC_CONSTANT || left.D == ms.Gl.NUMERIC_CONSTANT)
+                if (right.D == QueryHelpers.Gl.NUMERIC_CONSTANT || left.D == QueryHelpers.Gl.NUMERIC_CONSTANT)
                 {
                     dataType = ODataRequestBuilder.j(8);
                 }
@@ -1568,8 +1568,8 @@ namespace ceo190K
         private eM ResolveColumnOperand(SqlGeneralColumn column)
         {
             eM operand = new eM();
-            operand.D = ms.Gl.MARK_FIELD;
-            ColumnInfo info = ms.A(column.GetColumnName(), this.C);
+            operand.D = QueryHelpers.Gl.MARK_FIELD;
+            ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
             operand.T = info;
             operand.IsCollection = AL.tH(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
             operand.DataType = info.GetExtraInfo("other:internaldatatype");
@@ -1581,7 +1581,7 @@ namespace ceo190K
 
             if (name.StartsWith("EvdeFen."))
             {
-                operand.D = ms.Gl.KEYWORD_TABLE;
+                operand.D = QueryHelpers.Gl.KEYWORD_TABLE;
             }
             else if (name.IndexOf('.') > -1)
             {
@@ -1591,7 +1591,7 @@ namespace ceo190K
             operand.C = name;
             if (this.IsPseudoColumn(column.GetColumnName()))
             {
-                operand.D = ms.Gl.KEYWORD_TABLE;
+                operand.D = QueryHelpers.Gl.KEYWORD_TABLE;
             }
 
             return operand;
@@ -1605,14 +1605,14 @@ namespace ceo190K
         private eM ResolveFormulaOperand(SqlFormulaColumn formula, INq<string, string> aliases)
         {
             eM operand = new eM();
-            operand.D = ms.Gl.FORMULA;
+            operand.D = QueryHelpers.Gl.FORMULA;
             if (!m(formula, this.aggregateFunctions))
             {
                 operand.C = this.FormatFunction(formula);
             }
             else
             {
-                ItP key = new ItP();
+                TextBuilder key = new TextBuilder();
                 j(formula, key);
                 if (aliases.ContainsKey(key.ToString()))
                 {
@@ -1633,9 +1633,9 @@ namespace ceo190K
         /// Returns "(A,B)" for the groupby transformation, or null when there are no usable
         /// columns, so that N can test for absence.
         /// </summary>
-        private static string BuildGroupBy(SqlCollection<SqlExpression> expressions, CP columns, bool quoted, string navigationPath)
+        private static string BuildGroupBy(SqlCollection<SqlExpression> expressions, TableColumns columns, bool quoted, string navigationPath)
         {
-            ItP groupBy = new ItP();
+            TextBuilder groupBy = new TextBuilder();
             foreach (SqlExpression expression in expressions)
             {
                 string path = V(expression, columns, quoted, navigationPath);
@@ -1662,7 +1662,7 @@ namespace ceo190K
         /// Only known plain columns yield a path. Expressions yield null and are left out of
         /// groupby.
         /// </summary>
-        public static string V(SqlExpression expression, CP columns, bool quoted, string navigationPath)
+        public static string V(SqlExpression expression, TableColumns columns, bool quoted, string navigationPath)
         {
             string result = null;
             if (expression is SqlGeneralColumn)
@@ -1693,7 +1693,7 @@ namespace ceo190K
             if (this.dfb && ((SqlSelectStatement)statement).GetHavingClause() != null)
             {
                 INq<string, string> aliases = S(statement.GetColumns(), this.aggregateFunctions);
-                ItP key = new ItP();
+                TextBuilder key = new TextBuilder();
                 foreach (SqlColumn column in statement.GetColumns())
                 {
                     if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, this.aggregateFunctions))
@@ -1704,9 +1704,9 @@ namespace ceo190K
                     }
                 }
 
-                ItP filter = new ItP();
+                TextBuilder filter = new TextBuilder();
 
-                this.V(filter, new ItP(), (SqlExpression)((SqlSelectStatement)statement).GetHavingClause(), false, aliases);
+                this.V(filter, new TextBuilder(), (SqlExpression)((SqlSelectStatement)statement).GetHavingClause(), false, aliases);
 
                 having = filter.ToString();
             }
@@ -1717,7 +1717,7 @@ namespace ceo190K
         public static INq<string, string> S(SqlCollection<SqlColumn> columns, string[] functions)
         {
             INq<string, string> aliases = new INq<string, string>();
-            ItP key = new ItP();
+            TextBuilder key = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
                 if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, functions))
@@ -1736,7 +1736,7 @@ namespace ceo190K
         /// "SUM_ROUND_Price". The same key built in SELECT, HAVING and ORDER BY lets their
         /// aggregates be matched to one alias.
         /// </summary>
-        public static void j(SqlColumn column, ItP key)
+        public static void j(SqlColumn column, TextBuilder key)
         {
             key.lq(column.GetColumnName());
             if (column is SqlFormulaColumn)
@@ -1759,7 +1759,7 @@ namespace ceo190K
 
         private string FormatFunction(SqlFormulaColumn formula)
         {
-            string text = this.AppendFunction(new ItP(), formula);
+            string text = this.AppendFunction(new TextBuilder(), formula);
             return text;
         }
 
@@ -1767,7 +1767,7 @@ namespace ceo190K
         /// Renders a formula as OData function text. Supplying more arguments than the function's
         /// parameter list allows is an error, and an unlisted function has zero parameters.
         /// </summary>
-        private string AppendFunction(ItP builder, SqlFormulaColumn formula)
+        private string AppendFunction(TextBuilder builder, SqlFormulaColumn formula)
         {
             string functionName = this.MapFunctionName(formula.GetColumnName());
             string[] parameterTypes = GetParameterTypes(functionName);
@@ -1814,7 +1814,7 @@ namespace ceo190K
             return text;
         }
 
-        private void AppendFunctionArgument(SqlExpression argument, string parameterType, ItP builder)
+        private void AppendFunctionArgument(SqlExpression argument, string parameterType, TextBuilder builder)
         {
             if (argument is SqlFormulaColumn)
             {
@@ -2222,7 +2222,7 @@ namespace ceo190K
         private string GetColumnDataType(string columnName)
         {
             string dataType = "";
-            ColumnInfo column = ms.A(columnName, this.C);
+            ColumnInfo column = QueryHelpers.A(columnName, this.C);
             if (column != null)
             {
                 dataType = this.GetInternalDataType(column);
@@ -2242,10 +2242,10 @@ namespace ceo190K
             return dataType;
         }
 
-        protected internal static string mm(string columnName, CP columns)
+        protected internal static string mm(string columnName, TableColumns columns)
         {
             string internalName = columnName;
-            ColumnInfo column = ms.A(columnName, columns);
+            ColumnInfo column = QueryHelpers.A(columnName, columns);
             if (column != null)
             {
                 internalName = ODataRequestBuilder.m(column);
@@ -2258,7 +2258,7 @@ namespace ceo190K
         /// Prefixes non-base columns with the navigation path and turns dots into slashes. For
         /// example, "City" under "Orders" gives "Orders/City".
         /// </summary>
-        private static string GetColumnPath(SqlGeneralColumn column, CP columns, string navigationPath)
+        private static string GetColumnPath(SqlGeneralColumn column, TableColumns columns, string navigationPath)
         {
             string path = null;
             if (AL.fM(navigationPath))
@@ -2267,7 +2267,7 @@ namespace ceo190K
             }
             else
             {
-                ColumnInfo info = ms.A(column.GetColumnName(), columns);
+                ColumnInfo info = QueryHelpers.A(column.GetColumnName(), columns);
                 if ((ODataRequestBuilder.x(info)))
                 {
                     path = mm(column.GetColumnName(), columns);
@@ -2286,7 +2286,7 @@ namespace ceo190K
         /// Empty values add nothing. A '/' goes between transformations but not before the first
         /// one.
         /// </summary>
-        private static void AppendTransformation(ItP builder, string name, string value)
+        private static void AppendTransformation(TextBuilder builder, string name, string value)
         {
             if (!AL.fM(value))
             {
@@ -2295,7 +2295,7 @@ namespace ceo190K
             }
         }
 
-        private void AppendArithmetic(ItP builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
+        private void AppendArithmetic(TextBuilder builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
         {
             string op = this.GetArithmeticOperator(operatorExpression);
             ODataQueryTranslator.eJ left = this.DescribeOperand(leftOperand, "edm.double");
@@ -2546,7 +2546,7 @@ namespace ceo190K
         protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
         private string[] aggregateFunctions = Vtd.dcu;
         private ODataQueryTranslator.eK countMode = ODataQueryTranslator.eK.calcNone;
-        protected internal CP C = null;
+        protected internal TableColumns C = null;
         private INb<string> customFilterColumns = null;
         private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
         private ODataQueryTranslator.eC keyLookup = new ODataQueryTranslator.eC();
@@ -2623,8 +2623,8 @@ namespace ceo190K
 
         protected internal sealed class eD
         {
-            public ItP m = new ItP();
-            public ItP b = new ItP();
+            public TextBuilder m = new TextBuilder();
+            public TextBuilder b = new TextBuilder();
             public eD()
             {
             }
@@ -2690,7 +2690,7 @@ namespace ceo190K
                     resourcePath = baseUrl + (baseUrl.EndsWith("/") ? "" : "/") + entitySet;
                 }
 
-                ItP keyPath = new ItP();
+                TextBuilder keyPath = new TextBuilder();
                 if (this.KeyValues != null && this.KeyValues.m() > 0 && this.KeyValues.m() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
                 {
                     string[] sortedKeys = null;

@@ -744,7 +744,7 @@ namespace ceo190K {
                 }
             }
             if (cookies != null) {
-                ItP builder = new ItP();
+                TextBuilder builder = new TextBuilder();
                 IOF iterator = cookies.N();
                 while (iterator.nM()) {
                     string name = (string)iterator.nd();
@@ -816,7 +816,7 @@ namespace ceo190K {
     /// nested navigation collections.
     /// </summary>
     internal class ODataJsonReader : Vm, IJsonReaderEvents {
-        private ItP nextPageBuilder = new ItP();
+        private TextBuilder nextPageBuilder = new TextBuilder();
         public string NextLink = null;
         public int RowCount = 0;
         private bool reachedObjectEnd = false;

@@ -21,7 +21,7 @@ namespace ceo190K {
 			}
 		}
 		public string c() {
-			ItP info = new ItP();
+			TextBuilder info = new TextBuilder();
 			info.lq("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
 			info.lq("<input name='*'               desc='All inputs are available.' />");
 			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");

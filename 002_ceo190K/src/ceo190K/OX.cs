@@ -86,7 +86,7 @@ request.o.nb(operation.J);
 }
 private void RecordRetry(AW error) {
 this.retryCount++;
-// A negative error delay doubles the wait, e.g. 500 ms becomes 1000 ms.
+// A negative error delay doubles the wait, e.g. 500 QueryHelpers becomes 1000 QueryHelpers.
 bool hasDelay = error.T() >= 0; if (!hasDelay) { retryDelay *= 2; }
 lastError = error;
 bool noConnection = k == null; if (!noConnection) {

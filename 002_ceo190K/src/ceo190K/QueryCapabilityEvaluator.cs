@@ -14,7 +14,7 @@ namespace ceo190K {
 			bool check;
 			try {
 				dfm = AL.tH(U.GetConnectionProperty("SupportsFormulas"), dfm);
-				tableInfo = ms.p(U, null, null, p.GetName(), true, false);
+				tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
 				tableKind = tableInfo.GetExtraInfo("other:TableKind");
 				tableHref = tableInfo.GetExtraInfo("other:TableHref");
 				this.r = AL.tH(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
@@ -22,8 +22,8 @@ namespace ceo190K {
 				if (!check) {
 					this.r = !AL.tH(U.GetConnectionProperty("UseClientSidePaging"), false);
 				}
-				a = ms.u(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
-				this.j = ms.p(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
+				a = QueryHelpers.u(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
+				this.j = QueryHelpers.p(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
 			}
 			catch (Exception ) {
 				tableKind = null;
@@ -57,7 +57,7 @@ namespace ceo190K {
 				} else {
 					supported = base.Uh(expression);
 					try {
-						tableInfo = ms.p(U, null, null, p.GetName(), true, false);
+						tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
 						kind = tableInfo.GetExtraInfo("other:TableKind");
 						check = AL.fM(kind) || !kind.Equals("navigation_set");
 						if (!check) {
@@ -250,7 +250,7 @@ namespace ceo190K {
 		protected internal bool dfm = false;
 		protected internal bool v = false;
 		protected internal bool O = false;
-		protected internal CP a = null;
+		protected internal TableColumns a = null;
 		protected internal TableInfo j = null;
 		private string tableKind = null;
 		private string tableHref = null;

@@ -46,7 +46,7 @@ namespace ceo190K {
 
 		private HttpExchange contentStream = null;
 
-		private ItP contentBuffer = new ItP();
+		private TextBuilder contentBuffer = new TextBuilder();
 
 		private bool outputEntities = true;
 
@@ -305,7 +305,7 @@ namespace ceo190K {
 					}
 
 					if (cookies != null) {
-						ItP cookieText = new ItP();
+						TextBuilder cookieText = new TextBuilder();
 						IOF cookieNames = cookies.N();
 						while (cookieNames.nM()) {
 							string cookieName = (string)cookieNames.nd();

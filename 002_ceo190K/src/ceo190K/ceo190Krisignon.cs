@@ -21,7 +21,7 @@ namespace ceo190K {
       // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
       // no leading separator. The logout and other calls in the same context read them back from
       // "cookies".
-      ItP cookies = new ItP();
+      TextBuilder cookies = new TextBuilder();
       IOj cookieStore = T.k();
 
       for (IOF keys = cookieStore.N(); keys.nM(); ) {

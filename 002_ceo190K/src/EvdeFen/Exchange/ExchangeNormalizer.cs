@@ -9,7 +9,7 @@ namespace EvdeFen.Exchange
 		
 		#region Private Data Members
 		protected internal IDataConnection oCon;
-		protected internal CP CP;
+		protected internal TableColumns TableColumns;
         protected internal GDictionary<string,string> temporaryColumnMappings = new GDictionary<string, string>();
 		#endregion
 		#region Public Constructor
@@ -42,9 +42,9 @@ namespace EvdeFen.Exchange
             SQLQuery[] tQueries = null;
             SqlParser pQuery = query.GetQuery();
             String sTable = pQuery.GetStatement().GetTableName();
-            // CP is fetched per query because criteria are normalized against the table being
+            // TableColumns is fetched per query because criteria are normalized against the table being
             // queried.
-            CP = Normalizer.GetCP(this.oCon, sTable);
+            TableColumns = Normalizer.GetCP(this.oCon, sTable);
             StatementType qt = pQuery.GetStatementType();
             SqlQueryStatement qOrgQuery = query.GetQuery().GetSelect();
             if (qt == StatementType.SELECT)
@@ -59,7 +59,7 @@ namespace EvdeFen.Exchange
                     // filter on several parent folders yields several values.
                     Normalizer.LoadColumnValues((SqlExpression)qOrgQuery.GetCriteria(), nl, colMap);
 
-                    String sCriteria = Normalizer.NormalizeCriteria(qOrgQuery.GetCriteria(), CP);
+                    String sCriteria = Normalizer.NormalizeCriteria(qOrgQuery.GetCriteria(), TableColumns);
                     if (nl.Count() > 0)
                     {
                         tQueries = new EvdeFen.Sql.SQLQuery[nl.Count()];

@@ -396,7 +396,7 @@ namespace System.Data.CData.OAuthUtilities {
 		{
 			int i;
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 
 			sb.lq(HttpMethod.ToUpper());  //needs to be uppercase
 			sb.lq('&');
@@ -493,7 +493,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			if (alEncode.u() > 0)
 			{
-				ItP tempSB = new ItP();
+				TextBuilder tempSB = new TextBuilder();
 				SortParams(alEncode);
 				for (i=0; i < alEncode.u(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
@@ -580,7 +580,7 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			String dbl_q = "=\"";
 			String coma = "\",";
 			
@@ -757,7 +757,7 @@ namespace System.Data.CData.OAuthUtilities {
 			try{
 				System.Security.Cryptography.SHA256Managed crypt = new System.Security.Cryptography.SHA256Managed();
 				bytes = crypt.ComputeHash(System.Text.Encoding.UTF8.GetBytes(randomString),0, System.Text.Encoding.UTF8.GetByteCount(randomString));
-				ItP SB = new ItP();
+				TextBuilder SB = new TextBuilder();
 				for(int i=0;i< bytes.Length;i++){
 					string conv = bytes[i].ToString("x2");
 					if(conv.Length==1)
@@ -822,7 +822,7 @@ namespace System.Data.CData.OAuthUtilities {
 			//2.0
 			else if(OauthVersion==OAUTH_VERSION_2)
 			{
-				ItP sb = new ItP();
+				TextBuilder sb = new TextBuilder();
 				if(m_IsJWTGrant) {
 					// A JWT grant skips every grant-type check and sends the assertion under
 					// JwtAssertionParamName.
@@ -953,7 +953,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public string GetAuthorizationString(string HttpMethod, string URL) {
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
 				sb.lq(URL);
 				// The separator is '?' unless the URL already has a query.
@@ -972,7 +972,7 @@ namespace System.Data.CData.OAuthUtilities {
 				else if(AccessType == SIG_TYPE_HEADER && TokenUseType == 0)
 				{
 					// Bearer mode discards the builder, and the token is sent unencoded.
-					sb = new ItP();
+					sb = new TextBuilder();
 					sb.lq("Bearer ");
 					sb.lq(Token);
 				}
@@ -1015,7 +1015,7 @@ namespace System.Data.CData.OAuthUtilities {
 				throw gEt.E("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
-			ItP authURL = new ItP();
+			TextBuilder authURL = new TextBuilder();
 			authURL.lq(authorizationURL);
 			authURL.lq(authorizationURL.IndexOf('?') < 0?'?':'&');
 
@@ -1092,7 +1092,7 @@ namespace System.Data.CData.OAuthUtilities {
 			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
 			sb.lq(data);
 
