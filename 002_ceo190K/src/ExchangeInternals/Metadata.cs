@@ -13,7 +13,7 @@ namespace ceo190K {
 	// result set the query gets.
 
 	/// <summary>Makes the columns of the metadata tables and reads the PseudoColumns setting.</summary>
-	internal static class KC {
+	internal static class MetadataColumns {
 		/// <summary>
 		/// A column of a metadata table: place, size and type name, whether it is a key and nullable,
 		/// whether it is hidden ("true"), description, reference, default, read-only, auto-increment.
@@ -41,8 +41,8 @@ namespace ceo190K {
 		/// The pseudo columns the setting names for a table: "Table=Column" pairs separated by commas,
 		/// '*' standing for any table or column.
 		/// </summary>
-		public static INb<KX> C(string setting, string table) {
-			INb<KX> list = new INb<KX>();
+		public static INb<PseudoColumn> C(string setting, string table) {
+			INb<PseudoColumn> list = new INb<PseudoColumn>();
 			if (AL.fM(setting)) {
 				return list;
 			}
@@ -53,24 +53,24 @@ namespace ceo190K {
 				}
 				string t = item.Substring(0, eq).Trim();
 				if (t == "*" || ItW.I(t, table)) {
-					list.Add(new KX(t, item.Substring(eq + 1).Trim()));
+					list.Add(new PseudoColumn(t, item.Substring(eq + 1).Trim()));
 				}
 			}
 			return list;
 		}
 
 		/// <summary>Whether the pseudo columns name the column ('*' names all).</summary>
-		public static bool p(INb<KX> columns, string column) {
+		public static bool p(INb<PseudoColumn> columns, string column) {
 			return columns.Exists(c => c.Column == "*" || ItW.I(c.Column, column));
 		}
 	}
 
 	/// <summary>A pseudo column that the PseudoColumns setting names for a table.</summary>
-	internal sealed class KX {
+	internal sealed class PseudoColumn {
 		public readonly string Table;
 		public readonly string Column;
 
-		public KX(string table, string column) {
+		public PseudoColumn(string table, string column) {
 			Table = table;
 			Column = column;
 		}
