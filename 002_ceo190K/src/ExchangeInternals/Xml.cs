@@ -15,7 +15,7 @@ namespace ceo190K {
 	/// the items, I publishes them to the context. Mapped fields that the response lacks are left
 	/// out of the item.
 	/// </summary>
-	internal class gg {
+	internal class XmlItemReader {
 		private readonly OperationContext context;
 		private string prefix = "";
 		private string contentType = "";
@@ -29,7 +29,7 @@ namespace ceo190K {
 		private bool allOccurrences;
 		private INb<OperationItem> rows = new INb<OperationItem>();
 
-		public gg(OperationContext context) {
+		public XmlItemReader(OperationContext context) {
 			this.context = context;
 		}
 

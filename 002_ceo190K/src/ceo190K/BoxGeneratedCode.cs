@@ -14,7 +14,7 @@ namespace ceo190K {
         
         public void R(OperationContext inputs) {
             O = inputs;
-            gg outputs = new gg(inputs);
+            XmlItemReader outputs = new XmlItemReader(inputs);
             outputs.o("ews");
             IOj xpaths = new IOj();
             H();

@@ -4,7 +4,7 @@ namespace ceo190K {
 	internal class CreateFolderOperation : EwsOperationBase, IOperation {
 		public void R( OperationContext input ) {
 			O = input;
-			gg output = new gg( O );
+			XmlItemReader output = new XmlItemReader( O );
 			IOj mappings = new IOj();
 			this.H();
 			string folderName, parentFolderName, parentFolderId, parentFolderXml, serverVersion;
@@ -209,7 +209,7 @@ namespace ceo190K {
 	internal class CreateItemOperation : EwsOperationBase, IOperation {
 		public void R( OperationContext input ) {
 			O = input;
-			gg output = new gg( O );
+			XmlItemReader output = new XmlItemReader( O );
 			IOj mappings = new IOj();
 			this.H();
 			string folderName, folderId, folderXml, serverVersion;
@@ -479,7 +479,7 @@ namespace ceo190K {
 	internal class DeleteFolderOperation : EwsOperationBase, IOperation {
 		public void R( OperationContext input ) {
 			O = input;
-			gg output = new gg( input );
+			XmlItemReader output = new XmlItemReader( input );
 			output.o( "ews" );
 			IOj mappings = new IOj();
 			this.H();

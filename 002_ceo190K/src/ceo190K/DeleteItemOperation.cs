@@ -2,7 +2,7 @@ namespace ceo190K {
     internal class DeleteItemOperation : EwsOperationBase, IOperation {
         public void R(OperationContext context) {
             O = context;
-            gg parser = new gg(context);
+            XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
             IOj mappings = new IOj();
             this.H();

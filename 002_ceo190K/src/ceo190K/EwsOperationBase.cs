@@ -268,7 +268,7 @@ namespace ceo190K
             else
             {
                 IOj seData = new IOj();
-                gg recurRule = new gg(updateProperties);
+                XmlItemReader recurRule = new XmlItemReader(updateProperties);
                 if (type.Equals("Calendar"))
                 {
                     seData.j("", "rec_type");

@@ -2,7 +2,7 @@ namespace ceo190K {
     internal class FindFolderOperation : EwsOperationBase, IOperation {
         public void R(OperationContext context) {
             O = context;
-            gg parser = new gg(context);
+            XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
             IOj mappings = new IOj();
             this.H();
@@ -85,7 +85,7 @@ namespace ceo190K {
                     // mappings, because each type has its own element name in the response.
                     int fieldCount = O.ni("fieldname");
                     foreach (string folderType in b) {
-                        parser = new gg(O);
+                        parser = new XmlItemReader(O);
                         mappings = new IOj();
                         IOj aggregateMappings = new IOj();
                         string folderPath = RootFolderPath + "/Folders/" + folderType;

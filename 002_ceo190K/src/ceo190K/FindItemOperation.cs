@@ -11,7 +11,7 @@ namespace ceo190K  {
 	internal class FindItemOperation : EwsOperationBase, IOperation {
 		public void R(OperationContext input) {
 			O = input;
-			gg parser = new gg(O);
+			XmlItemReader parser = new XmlItemReader(O);
 			IOj mappings = new IOj();
 			this.H();
 
@@ -136,7 +136,7 @@ namespace ceo190K  {
 
 				// A new parser is needed because the first one still holds the RootFolder
 				// mappings; this one maps the whole item subtree with no fixed columns.
-				parser = new gg(O);
+				parser = new XmlItemReader(O);
 				parser.I(true);
 				// Slashes in the folder-derived path are replaced because the result is used as a
 				// name and not as a path.

@@ -9,7 +9,7 @@ namespace ceo190K  {
 	internal class GetAttachmentOperation : EwsOperationBase, IOperation {
 		public void R(OperationContext input) {
 			O = input;
-			gg parser = new gg(input);
+			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");
 			parser.A(true);
 			IOj mappings = new IOj();

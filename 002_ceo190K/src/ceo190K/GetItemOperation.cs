@@ -13,7 +13,7 @@ namespace ceo190K
       public void R(OperationContext mirorelBox)
       {
          O = mirorelBox;
-         gg writer = new gg(O);
+         XmlItemReader writer = new XmlItemReader(O);
 
          IOj fieldXPathsByXPath = new IOj();
 
@@ -202,7 +202,7 @@ namespace ceo190K
 
             INb<string> inbox = new INb<string>();
 
-            writer = new gg(O);
+            writer = new XmlItemReader(O);
             int charCount = 0;
 
             for (int f_count = 0; f_count < fieldnameCount; f_count = f_count + 1)

@@ -25,7 +25,7 @@ namespace ceo190K
       public void R(OperationContext mirorelBox)
       {
          O = mirorelBox;
-         gg writer = new gg(mirorelBox);
+         XmlItemReader writer = new XmlItemReader(mirorelBox);
          writer.o("ews");
          IOj fieldXPathsByXPath = new IOj();
 

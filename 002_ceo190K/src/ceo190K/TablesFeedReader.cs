@@ -348,7 +348,7 @@ namespace ceo190K {
 				dfx = "XML";
 			}
 			if (dfx.Equals("XML")) {
-				gg reader = new gg(dfv);
+				XmlItemReader reader = new XmlItemReader(dfv);
 				IOj paths = new IOj();
 				paths.j("/feed/title", "name");
 				reader.P(paths, "/feed", false);

@@ -366,7 +366,7 @@ namespace ceo190K
 			AL.OW(oHelper, r, false);
 			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");
-			gg p = new gg(_oRequest);
+			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
 			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);

@@ -14,7 +14,7 @@ namespace ceo190K {
 
     public void R(OperationContext mirorel) {
       O = mirorel;
-      gg log = new gg(mirorel);
+      XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
       IOj responseSchema = new IOj();
