@@ -9,7 +9,7 @@ namespace ceo190K {
 	/// writes the node: objects as {"name": value, ...}, arrays as [value, ...] (the names of an
 	/// array's entries are left out), strings quoted and escaped, literals as they are.
 	/// </summary>
-	internal class VC {
+	internal class JsonNode {
 		public static readonly int w = 1;
 		public static readonly int F = 2;
 		public static readonly int akk = 3;
@@ -20,15 +20,15 @@ namespace ceo190K {
 		private int kind;
 		private IOH children = new IOH();
 
-		public VC(string name, string value) : this(name, value, w) { }
+		public JsonNode(string name, string value) : this(name, value, w) { }
 
-		public VC(string name, string value, int kind) {
+		public JsonNode(string name, string value, int kind) {
 			this.name = name;
 			this.value = value;
 			this.kind = kind;
 		}
 
-		public VC(string name, int kind, IOH children) : this(name, "", kind) {
+		public JsonNode(string name, int kind, IOH children) : this(name, "", kind) {
 			this.children = children;
 		}
 
@@ -39,8 +39,8 @@ namespace ceo190K {
 		public int m() { return kind; }
 		public void f(int newKind) { kind = newKind; }
 		public IOH E() { return children; }
-		public VC Y(int index) { return (VC)children.B(index); }
-		public void D(VC child) { children.Add(child); }
+		public JsonNode Y(int index) { return (JsonNode)children.B(index); }
+		public void D(JsonNode child) { children.Add(child); }
 		public void r() { children = new IOH(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
@@ -61,7 +61,7 @@ namespace ceo190K {
 			string inner = indent + "  ";
 			builder.lq(array ? "[" : "{");
 			for (int i = 0; i < children.u(); i++) {
-				VC child = Y(i);
+				JsonNode child = Y(i);
 				builder.lq(i > 0 ? "," : "");
 				if (pretty) {
 					builder.lq("\n").lq(inner);

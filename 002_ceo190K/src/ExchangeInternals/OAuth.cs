@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>The OAuth errors: E builds a coded error, D formats a message.</summary>
-	internal static class gEt {
+	internal static class OAuthErrors {
 		internal static OperationException E(string code, string message, params object[] args) {
 			return new OperationException(code, D(message, args));
 		}
@@ -34,12 +34,12 @@ namespace ceo190K {
 	/// Builds the OAuth authorization URL from its inputs (OAuthAuthorizationUrl, client_id,
 	/// callbackurl, oauthparam:* such as scope or resource, State) and publishes it as URL.
 	/// </summary>
-	internal class VzV : IOperation {
+	internal class OAuthAuthorizationUrlOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
 			string url = input.nX("OAuthAuthorizationUrl");
 			if (AL.fM(url)) {
-				throw gEt.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
+				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
 			}
 			StringBuilder query = new StringBuilder();
 			Append(query, "client_id", input.nX("client_id"));
@@ -73,34 +73,34 @@ namespace ceo190K {
 	/// PASSWORD) to OAuthAccessTokenUrl and publishes OAuthAccessToken, OAuthRefreshToken and
 	/// ExpiresIn from the JSON answer.
 	/// </summary>
-	internal class Vzb : IOperation {
+	internal class OAuthAccessTokenOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
 			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {
 				case "REFRESH":
-					VzV.Append(body, "grant_type", "refresh_token");
-					VzV.Append(body, "refresh_token", AL.tN(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
+					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "refresh_token");
+					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.tN(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
 					break;
 				case "CLIENT":
-					VzV.Append(body, "grant_type", "client_credentials");
+					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "client_credentials");
 					break;
 				case "PASSWORD":
-					VzV.Append(body, "grant_type", "password");
-					VzV.Append(body, "username", input.nX("user"));
-					VzV.Append(body, "password", input.nX("password"));
+					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "password");
+					OAuthAuthorizationUrlOperation.Append(body, "username", input.nX("user"));
+					OAuthAuthorizationUrlOperation.Append(body, "password", input.nX("password"));
 					break;
 				default:
-					VzV.Append(body, "grant_type", "authorization_code");
-					VzV.Append(body, "code", input.nX("verifier"));
-					VzV.Append(body, "redirect_uri", input.nX("callbackurl"));
+					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "authorization_code");
+					OAuthAuthorizationUrlOperation.Append(body, "code", input.nX("verifier"));
+					OAuthAuthorizationUrlOperation.Append(body, "redirect_uri", input.nX("callbackurl"));
 					break;
 			}
-			VzV.Append(body, "client_id", input.nX("client_id"));
-			VzV.Append(body, "client_secret", input.nX("client_secret"));
+			OAuthAuthorizationUrlOperation.Append(body, "client_id", input.nX("client_id"));
+			OAuthAuthorizationUrlOperation.Append(body, "client_secret", input.nX("client_secret"));
 			foreach (string name in input.nJ("oauthparam:*")) {
-				VzV.Append(body, name.Substring("oauthparam:".Length), input.nX(name));
+				OAuthAuthorizationUrlOperation.Append(body, name.Substring("oauthparam:".Length), input.nX(name));
 			}
 
 			HttpRequestSettings settings = new HttpRequestSettings(input);
@@ -121,7 +121,7 @@ namespace ceo190K {
 			if (token == null || !token.TryGetValue("access_token", out value)) {
 				object error;
 				string message = token != null && token.TryGetValue("error_description", out error) ? Convert.ToString(error) : response;
-				throw gEt.E("GetOAuthAccessToken", message);
+				throw OAuthErrors.E("GetOAuthAccessToken", message);
 			}
 			context.Ul("OAuthAccessToken", Convert.ToString(value));
 			if (token.TryGetValue("refresh_token", out value)) {

@@ -30,7 +30,7 @@ namespace ceo190K {
 		public bool V { get { return IsReadOnly; } set { IsReadOnly = value; } }
 		public bool S { get { return IsEnumeration; } set { IsEnumeration = value; } }
 		public bool dgk { get { return IsPseudoColumn; } set { IsPseudoColumn = value; } }
-		public IOY<EdmAnnotation> dgh { get { return EnumValues; } set { EnumValues = value; } }
+		public ODataList<EdmAnnotation> dgh { get { return EnumValues; } set { EnumValues = value; } }
 		public INq<string, ODataColumn> T { get { return ChildColumns; } set { ChildColumns = value; } }
 		public INq<string, string> dgm { get { return Properties; } set { Properties = value; } }
 		public string k { get { return Label; } set { Label = value; } }

@@ -181,7 +181,7 @@ namespace ceo190K {
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));
 				OperationContext context = new OperationContext(grant);
-				new Vzb().R(context);
+				new OAuthAccessTokenOperation().R(context);
 				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
 					input.yc("oauthaccesstoken", token[0].nX("OAuthAccessToken"));

@@ -8,9 +8,9 @@ namespace ceo190K {
 	/// The OData layer's list: the part's list (INb) with the members its callers use: V counts,
 	/// H and j read an entry, W the last entry, Y inserts at a place, Sort takes an untyped comparer.
 	/// </summary>
-	internal class IOY<T> : INb<T> {
-		public IOY() { }
-		public IOY(int capacity) { Capacity = capacity; }
+	internal class ODataList<T> : INb<T> {
+		public ODataList() { }
+		public ODataList(int capacity) { Capacity = capacity; }
 		public int V() { return Count; }
 		public T H(int index) { return this[index]; }
 		public T j(int index) { return this[index]; }
@@ -36,7 +36,7 @@ namespace ceo190K {
 		public bool D = false;
 		public bool a = false;
 		public bool P = false;
-		public IOY<EdmAnnotation> E = null;
+		public ODataList<EdmAnnotation> E = null;
 		public EdmComplexType t = null;
 		public EdmNavigationProperty d = null;
 

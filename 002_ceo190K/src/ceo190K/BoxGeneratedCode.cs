@@ -562,12 +562,12 @@ namespace ceo190K {
 
         public void r(OperationContext inputs, OperationItem outputs)
         {
-            K(inputs, outputs, new VzV());
+            K(inputs, outputs, new OAuthAuthorizationUrlOperation());
         }
 
         public void L(OperationContext inputs, OperationItem outputs)
         {
-            K(inputs, outputs, new Vzb());
+            K(inputs, outputs, new OAuthAccessTokenOperation());
         }
 
         /// <summary>
@@ -644,12 +644,12 @@ namespace ceo190K {
             // OAuth 1.0 additionally needs a request token URL.
             if (!AL.fM(O) && O.Equals("1.0") && AL.fM(t))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
             }
 
             if (AL.fM(m))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
             }
 
             // Refresh requests use the separate refresh URL when one is set.
@@ -661,7 +661,7 @@ namespace ceo190K {
             // The client id and secret are required for every grant except PASSWORD.
             if (!AL.tS(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
 
             if (!AL.fM(inputs.nU("authmode")))
@@ -762,7 +762,7 @@ namespace ceo190K {
         public void Q(OperationContext inputs, OperationItem outputs) {
             adminConsent = true;
             F = "CODE";
-            K(inputs, outputs, new Vzb());
+            K(inputs, outputs, new OAuthAccessTokenOperation());
         }
         
         public static void K(OperationItem outputs)

@@ -15,10 +15,10 @@ namespace ceo190K {
 
 		public INq<string, EdmComplexType> i = new INq<string, EdmComplexType>();
 
-		public IOY<EdmFunction> K = new IOY<EdmFunction>();
+		public ODataList<EdmFunction> K = new ODataList<EdmFunction>();
 
 		public INq<string, EdmAssociation> dhg = new INq<string, EdmAssociation>();
 
-		public IOY<EdmEntitySet> O = new IOY<EdmEntitySet>();
+		public ODataList<EdmEntitySet> O = new ODataList<EdmEntitySet>();
 	}
 }

@@ -60,11 +60,11 @@ namespace ceo190K
                             val = val + "{ \"emailAddress\": { \"address\" : \"" + s + "\" } }" + ",";
                         }
                         val = val + "]";
-                        FormatJSON.C("/json/Message/" + mapped[i], val, VC.F, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.F, false);
                     }
                     else
                     {
-                        FormatJSON.C("/json/Message/" + mapped[i], val, VC.w, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.w, false);
                     }
                 }
             }
@@ -97,7 +97,7 @@ namespace ceo190K
                     }
                 }
                 attJSON = attJSON + "]";
-                FormatJSON.C("/json/Message/Attachments", attJSON, VC.F, false);
+                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.F, false);
             }
 
             this.g = x + O + "sendMail";

@@ -4,7 +4,7 @@ namespace ceo190K
 {
 	internal class Vt {
 		private IOH rootNodes;
-		private VC current;
+		private JsonNode current;
 
 		protected internal bool a = false;
 		protected internal bool amp = false;
@@ -41,8 +41,8 @@ namespace ceo190K
 				string[] parts = AL.OE(xpath, false, '/');
 				string text = value;
 				if (!AL.fM(text)) {
-					if (type == VC.F) text = this.EncodeValue(value);
-					else if (type == VC.akk) text = text.Trim();
+					if (type == JsonNode.F) text = this.EncodeValue(value);
+					else if (type == JsonNode.akk) text = text.Trim();
 				}
 				// Every segment moves current one level down; current is reset to null at the end
 				// so the next call starts again from the roots.
@@ -58,7 +58,7 @@ namespace ceo190K
 						index = ParseIndex(part);
 					// NODE DOES NOT EXIST
 					if (current == null) {
-						foreach(VC root in rootNodes)
+						foreach(JsonNode root in rootNodes)
 							if (root.T().Equals(name)) {
 							current = root;
 							break;
@@ -66,37 +66,37 @@ namespace ceo190K
 
 						// NOTHING EXISTS AT ALL
 						if (current == null) {
-							current = new VC(name, "");
+							current = new JsonNode(name, "");
 							if (last) {
-								if (type == VC.Q && text != null) {
-									VC leaf = new VC("",text);
+								if (type == JsonNode.Q && text != null) {
+									JsonNode leaf = new JsonNode("",text);
 									current.D(leaf);
 								} else 
 									current.G(text); //LEAF
 								current.f(type);
-							} else if (amp && type<=VC.F) {
+							} else if (amp && type<=JsonNode.F) {
 								// In row mode, a root whose next segment is "Row" becomes a list,
 								// and any other root becomes an object.
 								if (BaseName(parts[l+1]).Equals("Row")) {
-									current.f(VC.Q);
+									current.f(JsonNode.Q);
 								} else {
-									current.f(VC.akk);
+									current.f(JsonNode.akk);
 								}
 							} // Singular Object
 							rootNodes.Add(current);
 						// SOMETHING EXISTS, AND SO DOES THIS NODE
 						} else {
-							if (type == VC.Q && index > 0) {
+							if (type == JsonNode.Q && index > 0) {
 								// Add New Node With Value
-								VC leaf = new VC("", text);
+								JsonNode leaf = new JsonNode("", text);
 								// This is the case where a list is put on a list like //Contacts[0]/Contact/Email
 								if (current.E().u() > 0 && current.Y(0).T().Equals("Row")) {
-									VC row = new VC("Row", "", VC.Q);
+									JsonNode row = new JsonNode("Row", "", JsonNode.Q);
 									row.D(leaf);
 									current.D(row); // Add to last Element in Row List
 								// Normal Case
 								} else current.D(leaf);
-							} else if (last && type > VC.F) { //This catches single valued object that aren't actual arrays
+							} else if (last && type > JsonNode.F) { //This catches single valued object that aren't actual arrays
 								current.f(type);
 							}
 						}
@@ -113,7 +113,7 @@ namespace ceo190K
 								foundAt = j;
 								// For a final list value, position jumps to the child count of
 								// that node, so the new value is appended to it.
-								if (last && ((type == VC.Q && !name.Equals("Row")) || (amp && current.Y(j).m()==VC.Q))) {
+								if (last && ((type == JsonNode.Q && !name.Equals("Row")) || (amp && current.Y(j).m()==JsonNode.Q))) {
 									position = current.Y(j).E().u()-1;
 								} else
 									position++;
@@ -124,8 +124,8 @@ namespace ceo190K
 						// NEW NODE
 						if (amp) {
 							if (!found) {
-								VC child = new VC(name, (last) ? text : "", type);
-								if (current.T().Equals("Row")) current.f(VC.akk);
+								JsonNode child = new JsonNode(name, (last) ? text : "", type);
+								if (current.T().Equals("Row")) current.f(JsonNode.akk);
 								current.D(child); current = child;
 							} else {
 								if (position==index) { // Its in the right location
@@ -133,23 +133,23 @@ namespace ceo190K
 									else current=current.Y(foundAt);
 								} else {
 									if (foundAt >= 0 && foundAt < current.E().u()) {
-										VC existing = current.Y(foundAt);
+										JsonNode existing = current.Y(foundAt);
 										if (last) {
 											// A scalar that gets a second value becomes a list:
 											// its old value moves into an unnamed child and the
 											// new value is added after it.
-											if (existing.E().u()==0 && existing.m() != VC.Q) {
-												VC moved = new VC("",existing.G(),existing.m());
-												existing.G(""); existing.f(VC.Q); existing.D(moved);
+											if (existing.E().u()==0 && existing.m() != JsonNode.Q) {
+												JsonNode moved = new JsonNode("",existing.G(),existing.m());
+												existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
 											}
 											// Case when no list and a list is present //Contacts/Contact[0]/Email
 											if (!existing.Y(0).T().Equals("Row")) {
-												VC leaf = new VC("",text,type);
+												JsonNode leaf = new JsonNode("",text,type);
 												existing.D(leaf);
 											}
 										} else { // Add empty node, if a row element is marked
 											if (name.Equals("Row")) {
-												VC row = new VC("Row", "", (type<VC.akk) ? VC.akk : type);
+												JsonNode row = new JsonNode("Row", "", (type<JsonNode.akk) ? JsonNode.akk : type);
 												current.D(row);
 												current = row;
 											}
@@ -159,9 +159,9 @@ namespace ceo190K
 													// Existing children are wrapped into one "Row" and a
 													// new empty "Row" is added, so the node now holds
 													// two rows.
-													VC row = new VC("Row", VC.akk, new IOH(existing.E()));
-													existing.r(); existing.f(VC.Q); existing.D(row);
-													row = new VC("Row", "", VC.akk);
+													JsonNode row = new JsonNode("Row", JsonNode.akk, new IOH(existing.E()));
+													existing.r(); existing.f(JsonNode.Q); existing.D(row);
+													row = new JsonNode("Row", "", JsonNode.akk);
 													existing.D(row);
 													current = row;
 												} else {
@@ -169,7 +169,7 @@ namespace ceo190K
 													// past the last row; any other index reuses the last
 													// row.
 													if (index==existing.E().u()) {
-														VC row = new VC("Row", "", VC.Q);
+														JsonNode row = new JsonNode("Row", "", JsonNode.Q);
 														existing.D(row);
 														current=row;
 													} else
@@ -186,18 +186,18 @@ namespace ceo190K
 							}
 						} else {
 							if (!found) {
-								VC child;
-								if (last && type == VC.Q && text!=null) {
-									current.f(VC.akk);
+								JsonNode child;
+								if (last && type == JsonNode.Q && text!=null) {
+									current.f(JsonNode.akk);
 									// An unnamed child holds the text when asTextNode is set or
 									// the text is empty; otherwise the value is stored on the node
 									// itself.
 									if (asTextNode || AL.fM(text)) {
-										child = new VC(name,"",type);
-										VC leaf = new VC("",text);
+										child = new JsonNode(name,"",type);
+										JsonNode leaf = new JsonNode("",text);
 										child.D(leaf);
 									} else {
-										child = new VC(name,text,type);
+										child = new JsonNode(name,text,type);
 									}
 								} else {
 									if (name.Equals("Row")) {
@@ -205,16 +205,16 @@ namespace ceo190K
 										// is not a row is renamed to "Row" and its content is
 										// moved into a child.
 										for (int j=0;j<current.E().u();j++) if (!current.Y(j).T().Equals("Row")) {
-											VC existing = current.Y(j); VC moved = new VC(existing.T(),existing.G(),existing.m()); existing.L("Row"); existing.G(""); existing.f(VC.Q); existing.D(moved);
+											JsonNode existing = current.Y(j); JsonNode moved = new JsonNode(existing.T(),existing.G(),existing.m()); existing.L("Row"); existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
 										}
-										if (current.m() == VC.akk) current.f(VC.Q);
-										child = new VC(name, (last) ? text : "", (type<VC.akk) ? VC.akk : type);
+										if (current.m() == JsonNode.akk) current.f(JsonNode.Q);
+										child = new JsonNode(name, (last) ? text : "", (type<JsonNode.akk) ? JsonNode.akk : type);
 									} else if (!last) {
-										if (current.T().Equals("Row")) current.f(VC.akk);
-										child = new VC(name, "", VC.akk);
+										if (current.T().Equals("Row")) current.f(JsonNode.akk);
+										child = new JsonNode(name, "", JsonNode.akk);
 									} else {
-										if (type==VC.Q)current.f(VC.akk);
-										child = new VC(name, text, type);
+										if (type==JsonNode.Q)current.f(JsonNode.akk);
+										child = new JsonNode(name, text, type);
 									}
 								}
 								current.D(child); current = child;
@@ -224,29 +224,29 @@ namespace ceo190K
 									if (last) {current=current.Y(foundAt);current.G(text);}
 									else current=current.Y(foundAt);
 								} else if (position==index-1) {
-									VC existing = current.Y(foundAt);
+									JsonNode existing = current.Y(foundAt);
 									if (name.Equals("Row")) {
-										VC row = new VC("Row", "", (type<VC.akk) ? VC.akk : type);
-										if (last)row.D(new VC("", text, type));
+										JsonNode row = new JsonNode("Row", "", (type<JsonNode.akk) ? JsonNode.akk : type);
+										if (last)row.D(new JsonNode("", text, type));
 										current.D(row);
 										current = row;
 									// Pointing to something that doesn't exist
-									} else if (last && type == VC.Q) {
-										VC entry = current.Y(foundAt);
+									} else if (last && type == JsonNode.Q) {
+										JsonNode entry = current.Y(foundAt);
 										if (entry.E().u() > 0 && entry.Y(0).T().Equals("Row")) {
-											entry = new VC("Row", "", VC.Q);
-											entry.D(new VC("", text));
+											entry = new JsonNode("Row", "", JsonNode.Q);
+											entry.D(new JsonNode("", text));
 										} else {
-											entry = new VC("", text);
+											entry = new JsonNode("", text);
 										}
 										current.Y(foundAt).D(entry);
-									} else if (last && existing.E().u()==0 && existing.m() != VC.Q) {
-										VC moved = new VC("",existing.G(),existing.m());
-										existing.G(""); existing.f(VC.Q); existing.D(moved);
-										VC leaf = new VC("",text,type);
+									} else if (last && existing.E().u()==0 && existing.m() != JsonNode.Q) {
+										JsonNode moved = new JsonNode("",existing.G(),existing.m());
+										existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
+										JsonNode leaf = new JsonNode("",text,type);
 										existing.D(leaf);
 									} else {
-										VC child = new VC(name, text, type);
+										JsonNode child = new JsonNode(name, text, type);
 										current.D(child); current = child;
 									}
 								// NOT CORRECT
@@ -309,7 +309,7 @@ namespace ceo190K
 		public override string ToString() {
 			TextBuilder builder = new TextBuilder();
 			for (int i = 0; i < rootNodes.u(); i++)
-				((VC) rootNodes.B(i)).K("", builder, J);
+				((JsonNode) rootNodes.B(i)).K("", builder, J);
 			string result;
 			// A result that holds only an empty array or an empty object comes out as an empty
 			// string.

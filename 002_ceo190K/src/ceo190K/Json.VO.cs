@@ -15,7 +15,7 @@ namespace ceo190K {
 
 		public static string l = "columnname";
 
-		protected internal IOY<string> aly;
+		protected internal ODataList<string> aly;
 
 		protected internal string alz;
 

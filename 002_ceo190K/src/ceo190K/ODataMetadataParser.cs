@@ -197,7 +197,7 @@ namespace ceo190K {
                                 }
                                 if (associationName != null) {
                                     if (navigation.K == null) {
-                                        navigation.K = new IOY<EdmReferentialConstraint>();
+                                        navigation.K = new ODataList<EdmReferentialConstraint>();
                                     }
                                     navigation.K.Add(other.dhg.E(associationName).Q);
                                     break;
@@ -540,12 +540,12 @@ namespace ceo190K {
                                 if (onProperty) {
                                     EdmProperty column = currentEntityType.K.W();
                                     if (column.E == null) {
-                                        column.E = new IOY<EdmAnnotation>();
+                                        column.E = new ODataList<EdmAnnotation>();
                                     }
                                     column.E.Add(annotation);
                                 } else if (onEntityType) {
                                     if (currentEntityType.l == null) {
-                                        currentEntityType.l = new IOY<EdmAnnotation>();
+                                        currentEntityType.l = new ODataList<EdmAnnotation>();
                                     }
                                     currentEntityType.l.Add(annotation);
                                 }
@@ -574,7 +574,7 @@ namespace ceo190K {
                             constraint.p = B.B("Property");
                             constraint.F = B.B("ReferencedProperty");
                             if (navigation.K == null) {
-                                navigation.K = new IOY<EdmReferentialConstraint>();
+                                navigation.K = new ODataList<EdmReferentialConstraint>();
                             }
                             navigation.K.Add(constraint);
                             if (currentEntityType.E.ContainsKey(constraint.p)) {
@@ -624,19 +624,19 @@ namespace ceo190K {
                 if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
                     EdmAnnotation annotation = currentEntityType.K.W().E.W();
                     if (annotation.K == null) {
-                        annotation.K = new IOY<string>();
+                        annotation.K = new ODataList<string>();
                     }
                     annotation.K.Add(currentText);
                 } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
                     if (AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
                         EdmProperty column = currentEntityType.K.W();
                         if (column.E == null) {
-                            column.E = new IOY<EdmAnnotation>();
+                            column.E = new ODataList<EdmAnnotation>();
                         }
                         column.E.W().x.tk("String", currentText);
                     } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
                         if (currentEntityType.l == null) {
-                            currentEntityType.l = new IOY<EdmAnnotation>();
+                            currentEntityType.l = new ODataList<EdmAnnotation>();
                         }
                         currentEntityType.l.W().x.tk("String", currentText);
                     }
@@ -708,7 +708,7 @@ namespace ceo190K {
         public void gg() {
         }
 
-        private static IOY<string> propertyAttributes = new IOY<string>();
+        private static ODataList<string> propertyAttributes = new ODataList<string>();
         private static INq<string, ODataCapabilities> capabilityCache = new INq<string, ODataCapabilities>();
     }
 

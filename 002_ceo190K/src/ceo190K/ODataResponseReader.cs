@@ -36,7 +36,7 @@ namespace ceo190K {
         public string SchemaNamespace = "";
         public string TableName = "";
         public string Label = "";
-        public IOY<EdmAnnotation> EnumValues = null;
+        public ODataList<EdmAnnotation> EnumValues = null;
         public bool IsInternalKey = false;
         public bool IsReadOnly = false;
         public bool IsKey = false;

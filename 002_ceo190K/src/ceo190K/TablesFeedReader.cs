@@ -20,7 +20,7 @@ namespace ceo190K {
 
 		private Exception lastError = null;
 
-		private IOY < FeedTableEntry > entities = new IOY < FeedTableEntry > ();
+		private ODataList < FeedTableEntry > entities = new ODataList < FeedTableEntry > ();
 
 		private string textBuffer = "";
 
@@ -716,8 +716,8 @@ namespace ceo190K {
 		/// </summary>
 		/// <param name="source"></param>
 		/// <returns></returns>
-		private IOY<FeedTableEntry> SortByName(IOY<FeedTableEntry> source) {
-			IOY<FeedTableEntry> sorted = new IOY<FeedTableEntry>();
+		private ODataList<FeedTableEntry> SortByName(ODataList<FeedTableEntry> source) {
+			ODataList<FeedTableEntry> sorted = new ODataList<FeedTableEntry>();
 			for (int index = 0; index < source.V(); index++) {
 				FeedTableEntry entity = source.j(index);
 				string name = entity.G;
@@ -738,7 +738,7 @@ namespace ceo190K {
 					sorted.Add(entity);
 				}
 			}
-			IOY<FeedTableEntry> result = sorted;
+			ODataList<FeedTableEntry> result = sorted;
 			return result;
 		}
 

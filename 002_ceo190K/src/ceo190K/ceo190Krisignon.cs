@@ -101,14 +101,14 @@ namespace ceo190K {
 namespace ceo190K {
   internal class EdmAnnotation {
     public INq<String, String> x = new INq<String, String>();
-    public IOY<String> K = null;
+    public ODataList<String> K = null;
   }
 }
 
 namespace ceo190K {
   internal class EdmAssociation {
     public String n = "";
-    public IOY<EdmAssociationEnd> a= new IOY<EdmAssociationEnd>(2);
+    public ODataList<EdmAssociationEnd> a= new ODataList<EdmAssociationEnd>(2);
     public EdmReferentialConstraint Q = null;
 
     public EdmAssociation() {
@@ -130,7 +130,7 @@ namespace ceo190K {
     public String k = "";
     public String i = "";
     public String b = "";
-    public IOY<EdmProperty> R = new IOY<EdmProperty>();
+    public ODataList<EdmProperty> R = new ODataList<EdmProperty>();
   }
 }
 
@@ -140,12 +140,12 @@ namespace ceo190K {
     public String M = "";
     public String G = "";
     public String k = "";
-    public IOY<EdmAnnotation> l = null;
-    public IOY<String> h = new IOY<String>();
-    public IOY<EdmProperty> K = new IOY<EdmProperty>();
+    public ODataList<EdmAnnotation> l = null;
+    public ODataList<String> h = new ODataList<String>();
+    public ODataList<EdmProperty> K = new ODataList<EdmProperty>();
     public INq<String, EdmProperty> E = new INq<String, EdmProperty>();
     public INq<string, string> dfs = new INq<string, string>();
-    public IOY<EdmNavigationProperty> U = new IOY<EdmNavigationProperty>();
+    public ODataList<EdmNavigationProperty> U = new ODataList<EdmNavigationProperty>();
   }
 }
 
@@ -186,7 +186,7 @@ namespace ceo190K {
     public bool O = false;
     public bool W = false;
     public bool Q = false;
-    public IOY<EdmFunctionParameter> K = new IOY<EdmFunctionParameter>();
+    public ODataList<EdmFunctionParameter> K = new ODataList<EdmFunctionParameter>();
 
     public int Compare(Object first, Object second) {
       int result = String.Compare(((EdmFunction) first).N, ((EdmFunction) second).N, StringComparison.OrdinalIgnoreCase);
@@ -364,7 +364,7 @@ namespace ceo190K {
 namespace ceo190K {
   internal class EdmModel {
     public string K = "";
-    public IOY<EdmSchema> U= new IOY<EdmSchema>();
+    public ODataList<EdmSchema> U= new ODataList<EdmSchema>();
     public double I = -1;
   }
 }
@@ -381,7 +381,7 @@ namespace ceo190K {
     public bool h = true;
     public bool x = false;
     public bool C = false;
-    public IOY<EdmReferentialConstraint> K = null;
+    public ODataList<EdmReferentialConstraint> K = null;
 
     public int Compare(Object first, Object second) {
       int result = String.Compare(((EdmNavigationProperty) first).P, ((EdmNavigationProperty) second).P,StringComparison.OrdinalIgnoreCase);

@@ -137,7 +137,7 @@ namespace System.Data.CData.OAuthUtilities {
 				return "PLAINTEXT";
 			default:
 				// Values passed to SetSignatureMethod outside 0–3 surface here when signing.
-				throw new WrappedOperationException(gEt.D("Unknown signature method.", new object[0]));
+				throw new WrappedOperationException(OAuthErrors.D("Unknown signature method.", new object[0]));
 			}
 		}
 		public void SetSignatureMethod(int S) {
@@ -409,7 +409,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			string URIScheme = ItW.V(URL, 0, index).ToLower();
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
-				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 			sb.lq(EncodeParam(URIScheme, OauthVersion));
 
@@ -424,7 +424,7 @@ namespace System.Data.CData.OAuthUtilities {
 			string Hostname = ItW.V(URL, 0, index).ToLower();
 
 			if (Hostname.Length < 1) {
-				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 
 			URL = (index < URL.Length) ? ItW.V(URL, index) : "";
@@ -543,7 +543,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA1"), gEK.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}
 				else if(SignatureMethod == HMAC_SHA256) {
@@ -552,7 +552,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA-256"), gEK.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}    
 				else if(SignatureMethod == RSA_SHA1){
@@ -575,7 +575,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.fN(Signature));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
 					}
 				}
 			}
@@ -803,7 +803,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 
 			if (AL.fM(AccessTokenURL)) {
-				throw gEt.E("OAuthException", "No access token URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No access token URL specified.", new object[0]);
 			}
 
 			//1.0
@@ -813,10 +813,10 @@ namespace System.Data.CData.OAuthUtilities {
 					AddParamIfMissing("oauth_verifier", Verifier);
 				}
 				if (AL.fM(ConsumerKey)) {
-					throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+					throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 				}
 				if (AL.fM(ConsumerSecret)) {
-					throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+					throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 				}
 			}
 			//2.0
@@ -839,12 +839,12 @@ namespace System.Data.CData.OAuthUtilities {
 					if (AccessTokenGrantType == IMPLICIT) {
 						// The implicit grant returns its token from the authorization URL, so it
 						// has no token request.
-						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 
 					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
 						if (AL.fM(Verifier)) {
-							throw gEt.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
+							throw OAuthErrors.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
 						}
 					}
 	  
@@ -873,7 +873,7 @@ namespace System.Data.CData.OAuthUtilities {
 							}
 						} else {
 							if (AL.fM(RefreshToken)) {
-								throw gEt.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
+								throw OAuthErrors.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
 							if (UseHash && !UsingBasicAuth) {
@@ -891,7 +891,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 
-				IOY<string> alSkipList = new IOY<string>();
+				ODataList<string> alSkipList = new ODataList<string>();
 				for (int i=0; i<m_Hashtable.u(); i++)
 				{
 					gEz h = (gEz)m_Hashtable.B(i);
@@ -983,13 +983,13 @@ namespace System.Data.CData.OAuthUtilities {
 		public void RequestToken(string RequestTokenURL) {
 
 			if (AL.fM(ConsumerKey)) {
-				throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 			}
 			if (AL.fM(ConsumerSecret)) {
-				throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 			}
 			if (AL.fM(RequestTokenURL)) {
-				throw gEt.E("OAuthException", "No request token URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No request token URL specified.", new object[0]);
 			}
 
 			if (AL.fM(CallbackURL)) {
@@ -1012,7 +1012,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public string GetAuthorizationURL(string authorizationURL, IOj extraParams) {
 
 			if (AL.fM(authorizationURL)) {
-				throw gEt.E("OAuthException", "No authorization URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
 			TextBuilder authURL = new TextBuilder();
@@ -1040,17 +1040,17 @@ namespace System.Data.CData.OAuthUtilities {
 				if(OauthVersion==OAUTH_VERSION_1)
 				{
 					if (AL.fM(Token)) {
-						throw gEt.E("OAuthException", "No token specified in Token property.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
 					}
 					authURL.lq( "oauth_token=");
 					authURL.lq(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
 					if (AL.fM(ConsumerKey)) {
-						throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 					}
 					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
 						(AccessTokenGrantType != WEB_SERVER) ) {
-						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 					AddParamIfMissing("client_id",ConsumerKey);
 					// The code grant asks for "code". Implicit and web_server both ask for
