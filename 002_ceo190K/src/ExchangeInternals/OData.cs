@@ -41,12 +41,12 @@ namespace ceo190K {
 
 		/// <summary>The EDM type of a data type.</summary>
 		public static string j(int dataType) {
-			return VjA.S(dataType);
+			return EdmTypes.S(dataType);
 		}
 	}
 
 	/// <summary>The EDM types of the engine's data types.</summary>
-	internal static class VjA {
+	internal static class EdmTypes {
 		/// <summary>The EDM type of a SQL type name.</summary>
 		public static string p(string typeName) {
 			return S(dm.A(typeName));

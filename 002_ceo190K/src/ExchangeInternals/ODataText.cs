@@ -117,18 +117,18 @@ namespace ceo190K {
 	}
 
 	/// <summary>A log file: I opens it, u appends a message of a verbosity level.</summary>
-	internal sealed class bI {
+	internal sealed class LogFile {
 		private readonly string path;
-		private bI(string path) { this.path = path; }
-		public static bI I(string path) { return new bI(path); }
+		private LogFile(string path) { this.path = path; }
+		public static LogFile I(string path) { return new LogFile(path); }
 		public void u(int level, string message) {
 			File.AppendAllText(path, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + message + Environment.NewLine);
 		}
 	}
 
 	/// <summary>The entity a key or id names is not there.</summary>
-	internal class LK : OperationException {
-		public LK(string message) : base("404", message) { }
+	internal class EntityNotFoundException : OperationException {
+		public EntityNotFoundException(string message) : base("404", message) { }
 	}
 
 	/// <summary>The return type of a function or action: its entity set (m), entity set path (g) and type (l).</summary>
@@ -139,7 +139,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The parts of a multipart (batch) response: m takes the body, T() splits it, p counts, T(i) gives a part.</summary>
-	internal class bEI {
+	internal class MultipartParts {
 		private string body = "";
 		private readonly List<string> parts = new List<string>();
 
@@ -161,7 +161,7 @@ namespace ceo190K {
 				int nested = text.IndexOf("boundary=", StringComparison.OrdinalIgnoreCase);
 				if (nested >= 0 && text.IndexOf("multipart/mixed", StringComparison.OrdinalIgnoreCase) >= 0) {
 					int start = text.IndexOf("\r\n\r\n", StringComparison.Ordinal);
-					bEI inner = new bEI();
+					MultipartParts inner = new MultipartParts();
 					inner.m(start < 0 ? "" : text.Substring(start + 4));
 					inner.T();
 					parts.AddRange(inner.parts);

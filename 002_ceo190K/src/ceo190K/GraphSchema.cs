@@ -396,11 +396,11 @@ namespace ceo190K {
         Y(criteria, alias);
       }
 
-      INb<DependencyFilterDataAccess.eU> theTable = ay(tableName);
+      INb<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
       if (theTable != null && theTable.f() > 0) {
         bool theResult = false;
 
-        using (ItE<DependencyFilterDataAccess.eU> current = theTable.C()) {
+        using (ItE<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
           while (current.MoveNext()) {
             if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
@@ -411,7 +411,7 @@ namespace ceo190K {
 
 
         if (theResult == false) {
-          DependencyFilterDataAccess.eU qm = theTable.FP(0);
+          DependencyFilterDataAccess.TableDependency qm = theTable.FP(0);
 
           TextBuilder sb = new TextBuilder();
           if (AL.fM(qm.x)) {
@@ -496,22 +496,22 @@ namespace ceo190K {
       }
       return theResult;
     }
-    public virtual INb<DependencyFilterDataAccess.eU> ay(string tableName) {
-      INb<DependencyFilterDataAccess.eU> result = null;
+    public virtual INb<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      INb<DependencyFilterDataAccess.TableDependency> result = null;
       return result;
     }
 
-    public sealed class eU {
+    public sealed class TableDependency {
       public string K;
       public string x;
       public string r;
       public string A;
       public string S;
       public string[] i;
-      public eU(string column, string targetTable, string targetColumn)
+      public TableDependency(string column, string targetTable, string targetColumn)
         : this(column, targetTable, targetColumn, null, null) {
       }
-      public eU(string column, string targetTable, string targetColumn, string propertyName, string filter) {
+      public TableDependency(string column, string targetTable, string targetColumn, string propertyName, string filter) {
         K = column;
         x = targetTable;
         r = targetColumn;
@@ -536,14 +536,14 @@ namespace ceo190K {
       EvdeFen.Sql.IResultSet result = base.ExecuteQuery(query, parameters, maxRows);
       return result;
     }
-    public override INb<DependencyFilterDataAccess.eU> ay(string tableName) {
-      INb<DependencyFilterDataAccess.eU> result = new INb<DependencyFilterDataAccess.eU>();
+    public override INb<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      INb<DependencyFilterDataAccess.TableDependency> result = new INb<DependencyFilterDataAccess.TableDependency>();
 
       if (this.statement != null) {
         EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.E(connection, statement.GetTableName());
 
         if (RequiresDependency(columnInfo, statement)) {
-          DependencyFilterDataAccess.eU qm = new DependencyFilterDataAccess.eU(columnInfo.GetColumnName(),
+          DependencyFilterDataAccess.TableDependency qm = new DependencyFilterDataAccess.TableDependency(columnInfo.GetColumnName(),
                       AL.mt(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
           Q(qm);
           result.Add(qm);
@@ -572,7 +572,7 @@ namespace ceo190K {
       bool result = column != null && c1 && (c2 || c3) && gv;
       return result;
     }
-    public void Q(DependencyFilterDataAccess.eU reference) {
+    public void Q(DependencyFilterDataAccess.TableDependency reference) {
       string[] theArray = {"UserId", "GroupId"};
 
       for (int index = 0; index < theArray.Length; index++) {

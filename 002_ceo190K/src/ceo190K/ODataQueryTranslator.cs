@@ -1830,7 +1830,7 @@ namespace ceo190K
                     .GetParameterValueAsString();
                 if (parameterType.Equals("datatype"))
                 {
-                    value = VjA.p(value);
+                    value = EdmTypes.p(value);
                     builder.lq(value);
                 }
                 else
@@ -2128,7 +2128,7 @@ namespace ceo190K
             }
             else if (name.Equals("cast") && formula.GetParameters().Size() == 2 && ((formula.GetParameters().Get(1) is SqlValueExpression)))
             {
-                type = VjA.p(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
+                type = EdmTypes.p(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
                 type = type.ToLower();
             }
 
@@ -2157,7 +2157,7 @@ namespace ceo190K
                     }
                     else if ((parameter is SqlValueExpression))
                     {
-                        type = VjA.S(((SqlValueExpression)parameter)
+                        type = EdmTypes.S(((SqlValueExpression)parameter)
                             .GetParameterDataType());
                     }
                 }
@@ -2314,11 +2314,11 @@ namespace ceo190K
         {
             if (!left.IsFixed && right.IsFixed)
             {
-                left.DataType = VjA.K(left.DataType, right.DataType);
+                left.DataType = EdmTypes.K(left.DataType, right.DataType);
             }
             else if (left.IsFixed && !right.IsFixed)
             {
-                right.DataType = VjA.K(left.DataType, right.DataType);
+                right.DataType = EdmTypes.K(left.DataType, right.DataType);
             }
         }
 
@@ -2418,7 +2418,7 @@ namespace ceo190K
                         }
                         else
                         {
-                            type = VjA.K(left.DataType, right.DataType);
+                            type = EdmTypes.K(left.DataType, right.DataType);
                         }
                     }
                 }
@@ -2524,7 +2524,7 @@ namespace ceo190K
             else if (expression is SqlValueExpression)
             {
                 operand = new ODataQueryTranslator.eJ();
-                operand.DataType = VjA.S(((SqlValueExpression)expression)
+                operand.DataType = EdmTypes.S(((SqlValueExpression)expression)
                     .GetParameterDataType());
                 operand.IsFixed = false;
             }
@@ -2715,7 +2715,7 @@ namespace ceo190K
 
                         if (AL.fM(dataType))
                         {
-                            dataType = VjA.S(column.GetDataType());
+                            dataType = EdmTypes.S(column.GetDataType());
                         }
 
                         if (this.KeyValues.m() > 1)

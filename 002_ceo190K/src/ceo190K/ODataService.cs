@@ -473,7 +473,7 @@ namespace ceo190K {
 
                     Vzj response = SendRequest(url,postData,request,null,"POST",true,"");
                     string body = response.F;
-                    bEI parts = new bEI();
+                    MultipartParts parts = new MultipartParts();
                     parts.m(body);
                     parts.T();
 
@@ -823,12 +823,12 @@ namespace ceo190K {
                         }
                     }catch(OperationException ex) {
                         if(http.W() == 404 && "id".Equals(mode)) { 
-                            throw new LK(AL.QK(ex));
+                            throw new EntityNotFoundException(AL.QK(ex));
                         }
                         for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
                             string message = dfv.Un("keynotfoundmessage",index);
                             if(!AL.fM(message) && AL.j(AL.QK(ex),message,true)) {
-                                throw new LK(AL.QK(ex));
+                                throw new EntityNotFoundException(AL.QK(ex));
                             }
                         }
                         throw ex;
@@ -997,7 +997,7 @@ namespace ceo190K {
                 }
                 protected internal void D(int level, string message) {
                     if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.tm(dfv.nU("verbosity"),1) >= level) {
-                        bI.I(dfv.nU("logfile")).u(AL.tm(dfv.nU("verbosity"),1),message);
+                        LogFile.I(dfv.nU("logfile")).u(AL.tm(dfv.nU("verbosity"),1),message);
                     }
                 }
             }
