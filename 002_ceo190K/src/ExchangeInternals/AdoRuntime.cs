@@ -136,7 +136,7 @@ namespace ceo190K {
 		/// <summary>The marker for rows added after the table was built.</summary>
 		internal const int U = 1;
 		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
-		private readonly INb<OperationItem> rows = new INb<OperationItem>();
+		private readonly SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 
 		public CF(string[] records) {
 			for (int i = 0; i + Columns.Length <= records.Length; i += Columns.Length) {
@@ -166,7 +166,7 @@ namespace ceo190K {
 			rows.Sort((a, b) => string.Compare(a.nX("Name"), b.nX("Name"), StringComparison.OrdinalIgnoreCase));
 		}
 
-		internal INb<OperationItem> L() {
+		internal SimpleList<OperationItem> L() {
 			return rows;
 		}
 	}

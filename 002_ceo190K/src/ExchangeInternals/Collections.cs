@@ -7,9 +7,9 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's list: a List with the short members its callers use (FP reads an entry, f counts).
 	/// </summary>
-	internal class INb<T> : List<T> {
-		public INb() { }
-		public INb(IEnumerable<T> items) : base(items) { }
+	internal class SimpleList<T> : List<T> {
+		public SimpleList() { }
+		public SimpleList(IEnumerable<T> items) : base(items) { }
 		public T FP(int index) { return this[index]; }
 		/// <summary>Inserts an entry at a place.</summary>
 		public void A(int index, T item) { Insert(index, item); }
@@ -19,8 +19,8 @@ namespace ceo190K {
 		/// <summary>Adds the entries of another list.</summary>
 		public void N(IEnumerable<T> items) { AddRange(items); }
 		/// <summary>The engine's list (as the data connection lists its property names) as the part's.</summary>
-		public static implicit operator INb<T>(ODataProvider.ValueList<T> items) {
-			return items == null ? null : new INb<T>(items);
+		public static implicit operator SimpleList<T>(ODataProvider.ValueList<T> items) {
+			return items == null ? null : new SimpleList<T>(items);
 		}
 		/// <summary>The entries as an array of the given element type.</summary>
 		public T[] m(Type elementType) { return ToArray(); }
@@ -42,10 +42,10 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's untyped list over an ArrayList: u counts, m and B read an entry.
 	/// </summary>
-	internal class IOH : ArrayList {
-		public IOH() { }
-		public IOH(ICollection items) : base(items) { }
-		public IOH(int capacity) : base(capacity) { }
+	internal class ObjectList : ArrayList {
+		public ObjectList() { }
+		public ObjectList(ICollection items) : base(items) { }
+		public ObjectList(int capacity) : base(capacity) { }
 		public int u() { return Count; }
 		public object m(int index) { return this[index]; }
 		public object B(int index) { return this[index]; }
@@ -60,7 +60,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's typed map over a Hashtable (tk puts, E gets, as its callers use them).
 	/// </summary>
-	internal class INq<TKey, TValue> : Hashtable {
+	internal class TypedHashtable<TKey, TValue> : Hashtable {
 		public TValue E(TKey key) {
 			object value = base[key];
 			return value == null ? default(TValue) : (TValue)value;
@@ -86,7 +86,7 @@ namespace ceo190K {
 	/// String-keyed map that keeps insertion order and ignores case in its keys: j puts, p gets.
 	/// Mapping lists (xpath to column) and name lookups both use it.
 	/// </summary>
-	internal class IOj : IEnumerable {
+	internal class OrderedNameMap : IEnumerable {
 		private readonly OrderedDictionary entries = new OrderedDictionary(StringComparer.OrdinalIgnoreCase);
 
 		public void j(string key, object value) {

@@ -18,7 +18,7 @@ namespace ceo190K {
 
 		internal string k = "";
 		internal ExchangeDataConnection w;
-		internal IOj avo = new IOj();
+		internal OrderedNameMap avo = new OrderedNameMap();
 		internal Ge r;
 		internal System.Data.CData.Exchange.SyncTransformEventHandler R;
 		internal System.Data.CData.Exchange.SyncTransformEventHandler t;

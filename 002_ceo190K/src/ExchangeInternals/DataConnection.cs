@@ -105,7 +105,7 @@ namespace ceo190K {
 			OperationItem[] rows = context.Published();
 			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
 				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {
-				lastWrite = new Lq(query.GetStatement().GetTable(), new INb<OperationItem>(rows), null, query);
+				lastWrite = new Lq(query.GetStatement().GetTable(), new SimpleList<OperationItem>(rows), null, query);
 			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
@@ -115,7 +115,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
-		internal void S(IOj values) {
+		internal void S(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
 				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
 			}

@@ -17,7 +17,7 @@ namespace ceo190K {
 		protected internal TableColumns djh = new TableColumns();
 		protected internal EwsRestrictionBuilder U;
 		protected internal OperationItem r;
-		protected internal IOH e = new IOH();
+		protected internal ObjectList e = new ObjectList();
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
 		protected internal string[] P = new string[0];
 

@@ -21,7 +21,7 @@ namespace ceo190K {
 		internal string formEncoding = "URLENCODED";
 		internal string method = null;
 		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-		internal readonly IOj headers = new IOj();
+		internal readonly OrderedNameMap headers = new OrderedNameMap();
 
 		public HttpRequestSettings(OperationItem settings) {
 			this.settings = settings ?? new OperationItem();
@@ -51,7 +51,7 @@ namespace ceo190K {
 			headers.j(name, value);
 		}
 		/// <summary>The headers to send, by name.</summary>
-		public IOj Cy() { return headers; }
+		public OrderedNameMap Cy() { return headers; }
 		/// <summary>The URL.</summary>
 		public string sz() { return url; }
 	}
@@ -68,8 +68,8 @@ namespace ceo190K {
 		private int statusCode = 0;
 		private string statusText = "";
 		private IE listener = null;
-		private readonly IOj responseHeaders = new IOj();
-		private readonly IOj cookies = new IOj();
+		private readonly OrderedNameMap responseHeaders = new OrderedNameMap();
+		private readonly OrderedNameMap cookies = new OrderedNameMap();
 		private string issuer = "";
 		private string subject = "";
 
@@ -86,9 +86,9 @@ namespace ceo190K {
 		/// <summary>The status line of the response ("200 OK").</summary>
 		public string x() { return statusCode + (AL.fM(statusText) ? "" : " " + statusText); }
 		/// <summary>The headers of the response (lower-case names).</summary>
-		public IOj F() { return responseHeaders; }
+		public OrderedNameMap F() { return responseHeaders; }
 		/// <summary>The cookies the response set.</summary>
-		public IOj k() { return cookies; }
+		public OrderedNameMap k() { return cookies; }
 		/// <summary>The issuer and the subject of the server's certificate, or "".</summary>
 		public string S() { return issuer; }
 		public string L() { return subject; }

@@ -12,8 +12,8 @@ namespace ceo190K {
 		private readonly Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
 		private bool positional = false;
-		private IOj index = null;
-		private IOH row = null;
+		private OrderedNameMap index = null;
+		private ObjectList row = null;
 
 		/// <summary>The value of an attribute, or "" when it is not there (in a positional item, the value at the name's place).</summary>
 		public string nX(string name) {
@@ -31,10 +31,10 @@ namespace ceo190K {
 		/// <summary>Whether the item holds a positional row (column places nc, values nt), as the row readers publish.</summary>
 		public void nv(bool value) { positional = value; }
 		public bool ne() { return positional; }
-		public void nk(IOj places) { index = places; }
-		public IOj nc() { return index; }
-		public void nz(IOH values) { row = values; }
-		public IOH nt() { return row; }
+		public void nk(OrderedNameMap places) { index = places; }
+		public OrderedNameMap nc() { return index; }
+		public void nz(ObjectList values) { row = values; }
+		public ObjectList nt() { return row; }
 		/// <summary>Sets the value of a name at an index (0 is name#1).</summary>
 		public void ch(string name, string value, int at) {
 			yc(name + "#" + (at + 1), value);
@@ -281,8 +281,8 @@ namespace ceo190K {
 			int count = item.ns(name);
 			return count > 0 ? count : (item.Has(name) ? 1 : 0);
 		}
-		public IOH u(string pattern) {
-			IOH found = new IOH();
+		public ObjectList u(string pattern) {
+			ObjectList found = new ObjectList();
 			if (pattern.IndexOf('*') >= 0) {
 				foreach (string name in item.nJ(pattern)) {
 					if (name.IndexOf('#') < 0) {

@@ -18,7 +18,7 @@ namespace ceo190K {
 		private string name;
 		private string value;
 		private int kind;
-		private IOH children = new IOH();
+		private ObjectList children = new ObjectList();
 
 		public JsonNode(string name, string value) : this(name, value, w) { }
 
@@ -28,7 +28,7 @@ namespace ceo190K {
 			this.kind = kind;
 		}
 
-		public JsonNode(string name, int kind, IOH children) : this(name, "", kind) {
+		public JsonNode(string name, int kind, ObjectList children) : this(name, "", kind) {
 			this.children = children;
 		}
 
@@ -38,10 +38,10 @@ namespace ceo190K {
 		public void G(string newValue) { value = newValue; }
 		public int m() { return kind; }
 		public void f(int newKind) { kind = newKind; }
-		public IOH E() { return children; }
+		public ObjectList E() { return children; }
 		public JsonNode Y(int index) { return (JsonNode)children.B(index); }
 		public void D(JsonNode child) { children.Add(child); }
-		public void r() { children = new IOH(); }
+		public void r() { children = new ObjectList(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
 		public void K(string indent, TextBuilder builder, bool pretty) {

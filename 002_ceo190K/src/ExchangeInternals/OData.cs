@@ -26,7 +26,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Adds an item to a comma list once (seen keeps the items added; null adds always).</summary>
-		public static void V(string item, TextBuilder builder, INb<string> seen) {
+		public static void V(string item, TextBuilder builder, SimpleList<string> seen) {
 			if (seen != null && seen.Contains(item)) {
 				return;
 			}
@@ -172,7 +172,7 @@ namespace ceo190K {
 		/// An entity as an Atom entry: its id, edit link, category (namespace.type) and its properties
 		/// (the value each column is to write), leaving out the key on an update.
 		/// </summary>
-		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
+		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
 			TextBuilder props = new TextBuilder();
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
@@ -189,7 +189,7 @@ namespace ceo190K {
 		/// An entity as a JSON object: its type annotation (unless excluded), its id, and its properties,
 		/// leaving out the key on an update; metadata text, when given, closes the object.
 		/// </summary>
-		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
+		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
 			TextBuilder props = new TextBuilder();
 			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
 				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
@@ -203,7 +203,7 @@ namespace ceo190K {
 			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
-		private static List<ODataColumn> Ordered(INq<string, ODataColumn> properties, string requestType) {
+		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
 			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
 				ODataColumn property = properties.E((string)key);

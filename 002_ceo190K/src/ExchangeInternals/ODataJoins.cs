@@ -31,8 +31,8 @@ namespace ceo190K {
 		public bool S { get { return IsEnumeration; } set { IsEnumeration = value; } }
 		public bool dgk { get { return IsPseudoColumn; } set { IsPseudoColumn = value; } }
 		public ODataList<EdmAnnotation> dgh { get { return EnumValues; } set { EnumValues = value; } }
-		public INq<string, ODataColumn> T { get { return ChildColumns; } set { ChildColumns = value; } }
-		public INq<string, string> dgm { get { return Properties; } set { Properties = value; } }
+		public TypedHashtable<string, ODataColumn> T { get { return ChildColumns; } set { ChildColumns = value; } }
+		public TypedHashtable<string, string> dgm { get { return Properties; } set { Properties = value; } }
 		public string k { get { return Label; } set { Label = value; } }
 		public int t = -1;
 		public int R = -1;

@@ -61,7 +61,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The values the criteria gives a column (= or IN).</summary>
-		public static void D(SqlConditionNode criteria, INb<string> values, string column) {
+		public static void D(SqlConditionNode criteria, SimpleList<string> values, string column) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
 					values.Add(value.Evaluate().GetValueAsString(null));
@@ -71,7 +71,7 @@ namespace ceo190K {
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
 		public static void TG(OperationItem row, SqlCollection<SqlColumn> columns) {
-			IOj places = row.nc();
+			OrderedNameMap places = row.nc();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {
 				if (!(column is SqlFormulaColumn)) continue;
@@ -231,7 +231,7 @@ namespace ceo190K {
 
 	internal static partial class QueryHelpers {
 		/// <summary>The values an = or IN on the column gives in the criteria (at most max).</summary>
-		public static void H(SqlConditionNode criteria, INb<string> values, string column, int max) {
+		public static void H(SqlConditionNode criteria, SimpleList<string> values, string column, int max) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (max >= 0 && values.Count >= max) return;
 				if (value != null && value.IsEvaluatable()) {

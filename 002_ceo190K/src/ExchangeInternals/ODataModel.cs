@@ -5,10 +5,10 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The OData layer's list: the part's list (INb) with the members its callers use: V counts,
+	/// The OData layer's list: the part's list (SimpleList) with the members its callers use: V counts,
 	/// H and j read an entry, W the last entry, Y inserts at a place, Sort takes an untyped comparer.
 	/// </summary>
-	internal class ODataList<T> : INb<T> {
+	internal class ODataList<T> : SimpleList<T> {
 		public ODataList() { }
 		public ODataList(int capacity) { Capacity = capacity; }
 		public int V() { return Count; }
@@ -32,7 +32,7 @@ namespace ceo190K {
 		public string w = "";
 		public int x = -1;
 		public int U = -1;
-		public INq<string, string> M = new INq<string, string>();
+		public TypedHashtable<string, string> M = new TypedHashtable<string, string>();
 		public bool D = false;
 		public bool a = false;
 		public bool P = false;

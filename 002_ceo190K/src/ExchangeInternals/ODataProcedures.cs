@@ -9,7 +9,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class ODataEntityLister : ODataRequestBuilder, IOperation, IItemSink {
 		private string entityBaseUrl;
-		protected internal INb<string> seenNames = new INb<string>();
+		protected internal SimpleList<string> seenNames = new SimpleList<string>();
 		internal bool useSimpleNames = false;
 		internal bool allowResourceUrl = false;
 		internal string contentType = "";
@@ -93,7 +93,7 @@ namespace ceo190K {
 	/// schema name (j), yq names the connection's schema, Options gives the options of that schema.
 	/// </summary>
 	internal class ProviderOptionsExtension {
-		private readonly INq<string, DbOptionBuilder> schemas = new INq<string, DbOptionBuilder>();
+		private readonly TypedHashtable<string, DbOptionBuilder> schemas = new TypedHashtable<string, DbOptionBuilder>();
 		private IDataConnection connection;
 
 		public virtual void Initialize() { }

@@ -95,7 +95,7 @@ namespace ceo190K {
 		/// The key predicate of an entity: with id URLs the row's id; else href(key) or
 		/// href(name=key,...) of the key columns, their values from the row or the value given.
 		/// </summary>
-		protected internal virtual string l(INq<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
+		protected internal virtual string l(TypedHashtable<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
 			TextBuilder builder = new TextBuilder();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
@@ -134,18 +134,18 @@ namespace ceo190K {
 		/// (aliases; on the last row, as the rows share their column places), the server's dates in
 		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
 		/// </summary>
-		protected internal virtual void i(OperationItem row, bool remap, INq<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, INq<string, string> extras, INb<string> dateTimeColumns) {
+		protected internal virtual void i(OperationItem row, bool remap, TypedHashtable<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, TypedHashtable<string, string> extras, SimpleList<string> dateTimeColumns) {
 			OperationItem output = dcy.qX();
 			if (row.ne()) {
 				output.nv(true);
-				output.nk((IOj)row.nc());
-				output.nz((IOH)row.nt());
+				output.nk((OrderedNameMap)row.nc());
+				output.nz((ObjectList)row.nt());
 			} else {
 				foreach (string name in row.nO()) {
 					output.yc(name, row.nX(name));
 				}
 			}
-			IOj places = (IOj)output.nc();
+			OrderedNameMap places = (OrderedNameMap)output.nc();
 			if (remap && places != null) {
 				foreach (object entry in aliases.Keys) {
 					string key = (string)entry;
@@ -176,7 +176,7 @@ namespace ceo190K {
 				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
-					((IOH)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+					((ObjectList)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
@@ -191,8 +191,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The names a response gives the table's columns (their internal names, '.' and '/' as '_', lower case), with the column each stands for; the ETag as etag.</summary>
-		public virtual INq<string, string> o(ColumnInfo[] columns, bool skipEtag) {
-			INq<string, string> aliases = new INq<string, string>();
+		public virtual TypedHashtable<string, string> o(ColumnInfo[] columns, bool skipEtag) {
+			TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
 			if (ddb) {
 				aliases.tk("_@etag", "etag");
 				aliases.tk("entry:entry_etag", "etag");
@@ -235,7 +235,7 @@ namespace ceo190K {
 		/// Whether a navigation query lacks the key of its parent (so the parent's set is read with
 		/// $expand): each parent key column goes into keys; without SupportsExpand a missing key is an error.
 		/// </summary>
-		public static bool N(ColumnInfo[] columns, IDataConnection connection, INq<string, ODataColumn> keys, SqlQueryStatement statement, bool enabled) {
+		public static bool N(ColumnInfo[] columns, IDataConnection connection, TypedHashtable<string, ODataColumn> keys, SqlQueryStatement statement, bool enabled) {
 			if (!enabled) {
 				return false;
 			}

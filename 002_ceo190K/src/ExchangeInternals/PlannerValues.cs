@@ -110,7 +110,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The list base of the planner's value lists: its id, FR adds a value, bc counts.</summary>
-	internal class INu : INb<Idr> {
+	internal class INu : SimpleList<Idr> {
 		protected readonly int id;
 
 		public INu(int id) { this.id = id; }

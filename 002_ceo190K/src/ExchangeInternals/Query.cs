@@ -138,7 +138,7 @@ namespace ceo190K {
 		/// Adds the values of an IN list on the given column to values (at most max of them; -1
 		/// for all).
 		/// </summary>
-		public static void H(SqlCriteria criteria, INb<string> values, string column, int max) {
+		public static void H(SqlCriteria criteria, SimpleList<string> values, string column, int max) {
 			SqlColumn left = criteria.GetLeft() as SqlColumn;
 			SqlExpressionList list = criteria.GetRight() as SqlExpressionList;
 			if (left == null || list == null || !VVr.VH(left.GetColumnName(), column)) {

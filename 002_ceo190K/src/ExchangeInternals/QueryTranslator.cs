@@ -21,7 +21,7 @@ namespace ceo190K {
 		public QueryHelpers.Gl D;
 		public string C;
 		public ColumnInfo T;
-		public INb<string> l;
+		public SimpleList<string> l;
 	}
 
 	internal static partial class QueryHelpers {
@@ -38,7 +38,7 @@ namespace ceo190K {
 
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
 		public static Xs Tm(SqlExpressionList list, Xs operand) {
-			operand.l = new INb<string>();
+			operand.l = new SimpleList<string>();
 			operand.D = Gl.STRING_CONSTANT;
 			operand.C = "";
 			bool first = true;

@@ -10,7 +10,7 @@ namespace ceo190K {
 
 	/// <summary>Takes the rows of a batch at once.</summary>
 	internal interface Vu {
-		void cF(INb<OperationItem> rows);
+		void cF(SimpleList<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
@@ -31,20 +31,20 @@ namespace ceo190K {
 		protected internal readonly JsonEventReader parser = new JsonEventReader();
 		protected internal TextBuilder aio = new TextBuilder();
 		protected internal TextBuilder u = new TextBuilder();
-		protected internal IOj aik = new IOj();
-		protected internal IOH ail = new IOH();
+		protected internal OrderedNameMap aik = new OrderedNameMap();
+		protected internal ObjectList ail = new ObjectList();
 		protected internal bool aja = true;
 		protected internal VA owner = null;
-		protected internal IOj map = new IOj();
-		protected internal INb<string> repeats = new INb<string>();
-		protected internal INb<string> subRepeats = new INb<string>();
+		protected internal OrderedNameMap map = new OrderedNameMap();
+		protected internal SimpleList<string> repeats = new SimpleList<string>();
+		protected internal SimpleList<string> subRepeats = new SimpleList<string>();
 		protected internal char separator = '.';
 		protected internal bool documentValues = true;
 		private int mode = 0;
 		private string rowPath = null;
 		private int rowObjects = 0;
-		private IOH row = null;
-		private readonly IOj outside = new IOj();
+		private ObjectList row = null;
+		private readonly OrderedNameMap outside = new OrderedNameMap();
 		private bool hasValue = false;
 		private int captureDepth = -1;
 		private string capturePath = null;
@@ -61,9 +61,9 @@ namespace ceo190K {
 		public void B(VA target) { owner = target; }
 		public void Y(char pathSeparator) { separator = pathSeparator; }
 		/// <summary>Names for the repeat elements themselves (path to column), added to the map.</summary>
-		public void K(IOj repeatNames) { Add(repeatNames); }
-		public void ch(IOj columns) { Add(columns); }
-		public void G(INb<string> repeatPaths) {
+		public void K(OrderedNameMap repeatNames) { Add(repeatNames); }
+		public void ch(OrderedNameMap columns) { Add(columns); }
+		public void G(SimpleList<string> repeatPaths) {
 			foreach (string path in repeatPaths) {
 				repeats.Add(Trim(path));
 			}
@@ -86,11 +86,11 @@ namespace ceo190K {
 		public void x() {
 			parser.h(true);
 			Publish(ail, documentValues ? outside : null, aik, settings, owner);
-			ail = new IOH();
+			ail = new ObjectList();
 			outside.Clear();
 		}
 
-		private void Add(IOj columns) {
+		private void Add(OrderedNameMap columns) {
 			if (columns == null) return;
 			foreach (string path in columns.Keys()) {
 				map.j(Trim(path), columns.p(path));
@@ -116,7 +116,7 @@ namespace ceo190K {
 				if (row == null && repeats.Contains(path)) {
 					rowPath = path;
 					rowObjects = depth;
-					row = new IOH();
+					row = new ObjectList();
 				}
 				return;
 			}
@@ -197,12 +197,12 @@ namespace ceo190K {
 			Set(row, column, value);
 		}
 
-		private void Set(IOH values, string column, string value) {
+		private void Set(ObjectList values, string column, string value) {
 			Set(aik, values, column, value);
 		}
 
 		/// <summary>Puts a value in a row at its column's place (aik), a new column at the end.</summary>
-		internal static void Set(IOj aik, IOH values, string column, string value) {
+		internal static void Set(OrderedNameMap aik, ObjectList values, string column, string value) {
 			if (!aik.ContainsKey(column)) {
 				aik.j(column, aik.o());
 			}
@@ -214,9 +214,9 @@ namespace ceo190K {
 		}
 
 		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
-		internal static void Publish(IOH rows, IOj outside, IOj aik, OperationContext settings, VA owner) {
+		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, VA owner) {
 			foreach (object item in rows) {
-				IOH values = (IOH)item;
+				ObjectList values = (ObjectList)item;
 				if (outside != null) {
 					foreach (string name in outside.Keys()) {
 						Set(aik, values, name, Convert.ToString(outside.p(name)));
@@ -293,20 +293,20 @@ namespace ceo190K {
 		public void K(string charset) { H(charset); }
 		/// <summary>Whether the values outside the rows go to the rows.</summary>
 		public void L(bool value) { V(value); }
-		public void Q(INb<string> nestedRepeats) {
+		public void Q(SimpleList<string> nestedRepeats) {
 			foreach (string path in nestedRepeats) {
 				subRepeats.Add(Trim(path));
 			}
 		}
-		public void j(IOj collections) { ch(collections); }
+		public void j(OrderedNameMap collections) { ch(collections); }
 		/// <summary>Whether "}" ends are reported to g.</summary>
 		public void C(bool value) { aja = value; }
 		/// <summary>A reading option of the stream reader (multiple documents in one text) that a single response does not need.</summary>
 		public void m(bool value) { }
 		/// <summary>The map and the repeat paths; the nested repeat paths, when set, are the rows.</summary>
-		public void Q(IOj columns, INb<string> repeatPaths, bool replace) {
+		public void Q(OrderedNameMap columns, SimpleList<string> repeatPaths, bool replace) {
 			if (replace) {
-				map = new IOj();
+				map = new OrderedNameMap();
 				repeats.Clear();
 			}
 			ch(columns);
@@ -316,7 +316,7 @@ namespace ceo190K {
 
 		/// <summary>Reads a whole JSON text and publishes the objects at one path as rows.</summary>
 		public void D(string text, string path) {
-			INb<string> paths = new INb<string>();
+			SimpleList<string> paths = new SimpleList<string>();
 			paths.Add(path);
 			G(paths);
 			N(text ?? "");

@@ -19,15 +19,15 @@ namespace ceo190K {
 		private readonly OperationContext context;
 		private string prefix = "";
 		private string contentType = "";
-		private IOj mappings;
-		private IOj aggregateMappings = new IOj();
-		private IOj mimeMappings = new IOj();
+		private OrderedNameMap mappings;
+		private OrderedNameMap aggregateMappings = new OrderedNameMap();
+		private OrderedNameMap mimeMappings = new OrderedNameMap();
 		private string rowPath = "";
 		private string repeatPath = null;
 		private bool flatten;
 		private bool trim;
 		private bool allOccurrences;
-		private INb<OperationItem> rows = new INb<OperationItem>();
+		private SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 
 		public XmlItemReader(OperationContext context) {
 			this.context = context;
@@ -41,24 +41,24 @@ namespace ceo190K {
 		public void A(bool value) { trim = value; }
 		/// <summary>When set, a repeated element gives name#1..name#n besides its first value.</summary>
 		public void I(bool value) { allOccurrences = value; }
-		public void S(IOj value) { aggregateMappings = value ?? new IOj(); }
-		public void E(IOj value) { mimeMappings = value ?? new IOj(); }
+		public void S(OrderedNameMap value) { aggregateMappings = value ?? new OrderedNameMap(); }
+		public void E(OrderedNameMap value) { mimeMappings = value ?? new OrderedNameMap(); }
 		/// <summary>Makes the elements at this path the rows, below the element given to P.</summary>
 		public void f(string path) { repeatPath = path; }
 
-		public void P(IOj fieldMappings, string path, bool flattenAll) {
+		public void P(OrderedNameMap fieldMappings, string path, bool flattenAll) {
 			mappings = fieldMappings;
 			rowPath = path ?? "";
 			flatten = flattenAll;
 		}
 
-		public INb<OperationItem> Y() {
+		public SimpleList<OperationItem> Y() {
 			return rows;
 		}
 
 		/// <summary>Parses a response into items, one for each row element.</summary>
 		public void m(string xml) {
-			rows = new INb<OperationItem>();
+			rows = new SimpleList<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
 			string path = AL.fM(repeatPath) ? rowPath : repeatPath;
@@ -93,7 +93,7 @@ namespace ceo190K {
 			return prefix + ":" + name;
 		}
 
-		private void Map(XmlDocument document, XmlElement row, IOj fields, OperationItem item, int kind) {
+		private void Map(XmlDocument document, XmlElement row, OrderedNameMap fields, OperationItem item, int kind) {
 			foreach (DictionaryEntry entry in fields) {
 				string path = (string)entry.Key;
 				string name = Name(Convert.ToString(entry.Value, CultureInfo.InvariantCulture));

@@ -14,17 +14,17 @@ namespace ceo190K {
 	internal class XmlRowReader : IXmlEventHandler {
 		protected internal OperationContext settings;
 		protected internal readonly XmlEventReader parser = new XmlEventReader();
-		private IOj map = new IOj();
-		private readonly INb<string> repeats = new INb<string>();
-		private readonly INb<string> subRepeats = new INb<string>();
-		private readonly IOj aik = new IOj();
-		private readonly IOH rows = new IOH();
-		private readonly IOj outside = new IOj();
+		private OrderedNameMap map = new OrderedNameMap();
+		private readonly SimpleList<string> repeats = new SimpleList<string>();
+		private readonly SimpleList<string> subRepeats = new SimpleList<string>();
+		private readonly OrderedNameMap aik = new OrderedNameMap();
+		private readonly ObjectList rows = new ObjectList();
+		private readonly OrderedNameMap outside = new OrderedNameMap();
 		private VA owner = null;
 		private bool documentValues = true;
 		private string path = "";
 		private string rowPath = null;
-		private IOH row = null;
+		private ObjectList row = null;
 		private string text = "";
 		public string o = "";
 		public int B = 0;
@@ -36,14 +36,14 @@ namespace ceo190K {
 
 		/// <summary>Whether the values outside the rows go to the rows.</summary>
 		public void C(bool value) { documentValues = value; }
-		public void cg(IOj columns) {
+		public void cg(OrderedNameMap columns) {
 			foreach (string key in columns.Keys()) {
 				map.j(key, columns.p(key));
 			}
 		}
 		/// <summary>The content type: the text comes decoded, so it changes nothing here.</summary>
 		public void V(string contentType) { }
-		public void cM(INb<string> repeatPaths) {
+		public void cM(SimpleList<string> repeatPaths) {
 			foreach (string p in repeatPaths) {
 				repeats.Add(p.TrimEnd('/'));
 			}
@@ -62,13 +62,13 @@ namespace ceo190K {
 		}
 
 		protected void Owner(VA target) { owner = target; }
-		protected void Nested(INb<string> paths) {
+		protected void Nested(SimpleList<string> paths) {
 			foreach (string p in paths) {
 				subRepeats.Add(p.TrimEnd('/'));
 			}
 		}
-		protected void Replace(IOj columns, INb<string> repeatPaths) {
-			map = new IOj();
+		protected void Replace(OrderedNameMap columns, SimpleList<string> repeatPaths) {
+			map = new OrderedNameMap();
 			repeats.Clear();
 			cg(columns);
 			cM(subRepeats.Count > 0 ? subRepeats : repeatPaths);
@@ -84,7 +84,7 @@ namespace ceo190K {
 			text = "";
 			if (row == null && repeats.Contains(path)) {
 				rowPath = path;
-				row = new IOH();
+				row = new ObjectList();
 			}
 			for (int i = 0; i < parser.S(); i++) {
 				string attribute = Local(parser.K(i));
@@ -129,7 +129,7 @@ namespace ceo190K {
 			Set(row, column, value);
 		}
 
-		private void Set(IOH values, string column, string value) {
+		private void Set(ObjectList values, string column, string value) {
 			JsonRowReader.Set(aik, values, column, value);
 		}
 	}
@@ -146,9 +146,9 @@ namespace ceo190K {
 		public void K(bool value) { }
 		public void I(bool value) { }
 		public void Z(VA target) { Owner(target); }
-		public void S(IOj collections) { cg(collections); }
-		public void G(INb<string> nestedRepeats) { Nested(nestedRepeats); }
-		public void R(IOj columns, INb<string> repeatPaths, bool replace) { Replace(columns, repeatPaths); }
+		public void S(OrderedNameMap collections) { cg(collections); }
+		public void G(SimpleList<string> nestedRepeats) { Nested(nestedRepeats); }
+		public void R(OrderedNameMap columns, SimpleList<string> repeatPaths, bool replace) { Replace(columns, repeatPaths); }
 		public void m(string document) { I(document); }
 		public void Q() { ev(); }
 	}

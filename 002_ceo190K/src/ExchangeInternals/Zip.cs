@@ -10,7 +10,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class ZipComponent {
 		/// <summary>The entries (ZipEntry), added through lX.</summary>
-		protected internal IOH O = new IOH();
+		protected internal ObjectList O = new ObjectList();
 		/// <summary>What the component does now: 0 idle, 1 reading the archive, 2 writing it.</summary>
 		protected internal int chh;
 		/// <summary>Set to stop: no further entry is written or extracted.</summary>

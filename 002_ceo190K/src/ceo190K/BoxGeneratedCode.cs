@@ -16,7 +16,7 @@ namespace ceo190K {
             O = inputs;
             XmlItemReader outputs = new XmlItemReader(inputs);
             outputs.o("ews");
-            IOj xpaths = new IOj();
+            OrderedNameMap xpaths = new OrderedNameMap();
             H();
             if (AL.x()) {
                 AL.mz(inputs, null);
@@ -104,7 +104,7 @@ namespace ceo190K {
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
                         outputs.m(response);
-                        INb<OperationItem> rows = outputs.Y();
+                        SimpleList<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
                         throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
@@ -120,7 +120,7 @@ namespace ceo190K {
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
-                        INb<OperationItem> faultRows = outputs.Y();
+                        SimpleList<OperationItem> faultRows = outputs.Y();
                         ex = new OperationException("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
                     }
 
@@ -144,11 +144,11 @@ namespace ceo190K {
         /// </summary>
         private string BuildUpdates(string tableName) {
             var changes = new gA();
-            var setFields = new INb<string>();
-            var map = new INq<string, string>();
+            var setFields = new SimpleList<string>();
+            var map = new TypedHashtable<string, string>();
             changes.H(false);
             string elementName = N(tableName);
-            var paths = new INb<eZ>();
+            var paths = new SimpleList<eZ>();
             for (int i = 0; i < O.ni("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
@@ -224,7 +224,7 @@ namespace ceo190K {
                         try {
                             while (enumerator.MoveNext()) {
                                 eZ existing = enumerator.get_Current();
-                                INb<string> commonSegments = existing.o(path);
+                                SimpleList<string> commonSegments = existing.o(path);
                                 if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
@@ -401,8 +401,8 @@ namespace ceo190K {
             /// segment, which is the change element. Names are compared pairwise, so a name
             /// repeated in both paths is counted more than once.
             /// </summary>
-            public INb<string> o(string path) {
-                var common = new INb<string>();
+            public SimpleList<string> o(string path) {
+                var common = new SimpleList<string>();
                 path = AL.Oy(path, "\\", "/");
                 path = ItW.V(path, path.IndexOf("/") + 1);
                 var ownSegments = ItW.m(fullPath, "/");
@@ -417,7 +417,7 @@ namespace ceo190K {
                     }
                 }
 
-                INb<string> result = common;
+                SimpleList<string> result = common;
                 
                 return result;
             }
@@ -470,9 +470,9 @@ namespace ceo190K {
 
         private int valueCount;
 
-        private INq<string, ColumnCondition> conditions;
+        private TypedHashtable<string, ColumnCondition> conditions;
         
-        public ColumnConditionModifier(INq<string, ColumnCondition> collected) {
+        public ColumnConditionModifier(TypedHashtable<string, ColumnCondition> collected) {
             conditions = collected;
         }
 
@@ -501,7 +501,7 @@ namespace ceo190K {
                     value = left.Evaluate().GetValueAsString(null);
                 } else if (sqlCriteria.GetLeft() is SqlGeneralColumn && sqlCriteria.GetRight() is SqlExpressionList) {
                     columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
-                    var listValues = new INb<string>();
+                    var listValues = new SimpleList<string>();
                     QueryHelpers.H(sqlCriteria, listValues, columnName, -1);
                     if (listValues.f() == 1) {
                         value = listValues.FP(0);

@@ -5,12 +5,12 @@ namespace ceo190K {
 		public void R( OperationContext input ) {
 			O = input;
 			XmlItemReader output = new XmlItemReader( O );
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 			string folderName, parentFolderName, parentFolderId, parentFolderXml, serverVersion;
 			HttpExchange request;
 			string response, contentType;
-			INb < OperationItem > records;
+			SimpleList < OperationItem > records;
 			string folderIdPath;
 			bool flag = !AL.x();
 			if ( !flag ) {
@@ -210,12 +210,12 @@ namespace ceo190K {
 		public void R( OperationContext input ) {
 			O = input;
 			XmlItemReader output = new XmlItemReader( O );
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 			string folderName, folderId, folderXml, serverVersion;
 			HttpExchange request;
 			string response, contentType, itemIdPath;
-			INb < OperationItem > records;
+			SimpleList < OperationItem > records;
 			bool flag = !AL.x();
 			if ( !flag ) {
 				AL.mz( O, null );
@@ -334,7 +334,7 @@ namespace ceo190K {
 
 		private string BuildItemXml( string folderName ) {
 			gA xml = new gA();
-			INb < string > usedPaths = new INb < string >();
+			SimpleList < string > usedPaths = new SimpleList < string >();
 			xml.H( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
@@ -422,7 +422,7 @@ namespace ceo190K {
 		/// This counts how many stored paths equal the given path once any "[n]" suffix is cut off.
 		/// An empty list gives 0, so the first repeat is numbered [1].
 		/// </summary>
-		private int CountOccurrences( INb < string > paths, string path ) {
+		private int CountOccurrences( SimpleList < string > paths, string path ) {
 			int count = 0;
 			for ( int index = 0; index < paths.f(); index++ ) {
 				string entry = paths.FP( index );
@@ -481,12 +481,12 @@ namespace ceo190K {
 			O = input;
 			XmlItemReader output = new XmlItemReader( input );
 			output.o( "ews" );
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 			string deleteType, folderName, folderId, serverVersion, contentType;
 			HttpExchange request;
 			string response;
-			INb < OperationItem > records;
+			SimpleList < OperationItem > records;
 			bool flag = !AL.x();
 			if ( !flag ) {
 				AL.mz( input, null );

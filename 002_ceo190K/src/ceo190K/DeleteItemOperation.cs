@@ -4,7 +4,7 @@ namespace ceo190K {
             O = context;
             XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
-            IOj mappings = new IOj();
+            OrderedNameMap mappings = new OrderedNameMap();
             this.H();
             if (AL.x()) {
                 AL.mz(context, null);
@@ -58,7 +58,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                         parser.m(response);
-                        INb<OperationItem> errors = parser.Y();
+                        SimpleList<OperationItem> errors = parser.Y();
                         throw new OperationException("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
@@ -78,7 +78,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
-                        INb<OperationItem> faults = parser.Y();
+                        SimpleList<OperationItem> faults = parser.Y();
                         ex = new OperationException("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
                     throw new WrappedOperationException(ex);

@@ -9,15 +9,15 @@ namespace ceo190K {
 
 		public string C = "";
 
-		public INq<string, EdmEntityType> B = new INq<string, EdmEntityType>();
+		public TypedHashtable<string, EdmEntityType> B = new TypedHashtable<string, EdmEntityType>();
 
-		public INq<string, EdmEntitySet> Y = new INq<string, EdmEntitySet>();
+		public TypedHashtable<string, EdmEntitySet> Y = new TypedHashtable<string, EdmEntitySet>();
 
-		public INq<string, EdmComplexType> i = new INq<string, EdmComplexType>();
+		public TypedHashtable<string, EdmComplexType> i = new TypedHashtable<string, EdmComplexType>();
 
 		public ODataList<EdmFunction> K = new ODataList<EdmFunction>();
 
-		public INq<string, EdmAssociation> dhg = new INq<string, EdmAssociation>();
+		public TypedHashtable<string, EdmAssociation> dhg = new TypedHashtable<string, EdmAssociation>();
 
 		public ODataList<EdmEntitySet> O = new ODataList<EdmEntitySet>();
 	}

@@ -169,7 +169,7 @@ namespace ceo190K
 			return result;
 		}
 
-		public bool Fy(INb<object> values)
+		public bool Fy(SimpleList<object> values)
 		{
 			bool result;
 			if (values == null)
@@ -414,9 +414,9 @@ namespace ceo190K
 			return -99;
 		}
 
-		public INb<INE> FF()
+		public SimpleList<INE> FF()
 		{
-			INb<INE> inb = new INb<INE>();
+			SimpleList<INE> inb = new SimpleList<INE>();
 			using (ItE<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
@@ -482,7 +482,7 @@ namespace ceo190K
 
 		public Idj[] FJ()
 		{
-			INb<Idj> inb = new INb<Idj>();
+			SimpleList<Idj> inb = new SimpleList<Idj>();
 			using (ItE<INE> itE = this.FF().C())
 			{
 				while (itE.MoveNext())

@@ -267,7 +267,7 @@ namespace ceo190K
             }
             else
             {
-                IOj seData = new IOj();
+                OrderedNameMap seData = new OrderedNameMap();
                 XmlItemReader recurRule = new XmlItemReader(updateProperties);
                 if (type.Equals("Calendar"))
                 {

@@ -24,9 +24,9 @@ namespace ceo190K
 
 		private TableColumns cache = null;
 
-		private INb<string> fieldNames = new INb<string>();
+		private SimpleList<string> fieldNames = new SimpleList<string>();
 
-		private INb<string> fieldValues = new INb<string>();
+		private SimpleList<string> fieldValues = new SimpleList<string>();
 
 		public EwsRestrictionBuilder(EvdeFen.Sql.SqlStatement statement, TableColumns cache, StatementType type, bool skipUnsupported)
 		{
@@ -77,9 +77,9 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public INb<string> K()
+		public SimpleList<string> K()
 		{
-			INb<string> iNb = new INb<string>();
+			SimpleList<string> iNb = new SimpleList<string>();
 			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
 			{
 				while (sqlCollectionEnum.MoveNext())
@@ -108,9 +108,9 @@ namespace ceo190K
 			return iNb;
 		}
 
-		public INb<string> W()
+		public SimpleList<string> W()
 		{
-			INb<string> iNb = new INb<string>();
+			SimpleList<string> iNb = new SimpleList<string>();
 			using (EvdeFen.Sql.SqlCollectionEnum<SqlColumn> sqlCollectionEnum = this.statement.GetColumns().GetEnumerator())
 			{
 				while (sqlCollectionEnum.MoveNext())
@@ -171,12 +171,12 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		public INb<string> V()
+		public SimpleList<string> V()
 		{
 			return this.fieldNames;
 		}
 
-		public INb<string> H()
+		public SimpleList<string> H()
 		{
 			return this.fieldValues;
 		}
@@ -268,7 +268,7 @@ namespace ceo190K
 			return tP.ToString();
 		}
 
-		private void BuildColumnValues(TextBuilder output, SqlCollection<SqlColumn> columns, INb<string> fieldNameSetter, INb<string> valueSetter)
+		private void BuildColumnValues(TextBuilder output, SqlCollection<SqlColumn> columns, SimpleList<string> fieldNameSetter, SimpleList<string> valueSetter)
 		{
 			string text = "";
 			string text2 = "";

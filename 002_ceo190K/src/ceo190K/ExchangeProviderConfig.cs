@@ -41,8 +41,8 @@ namespace ceo190K
         }
 
         /* Stored Procedures */
-        public static INq<string, Type> I = new INq<string, Type>();
-        public static INq<string, Type> C = null;
+        public static TypedHashtable<string, Type> I = new TypedHashtable<string, Type>();
+        public static TypedHashtable<string, Type> C = null;
         public static Sql.DbOptionBuilder G = new Sql.DbOptionBuilder();
         static ExchangeProviderConfig()
         {

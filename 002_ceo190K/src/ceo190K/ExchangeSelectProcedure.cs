@@ -35,12 +35,12 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// This maps a lowercased column name to its schema casing, so response element names can be
   /// looked up without regard to case.
   /// </summary>
-  private IOj columnNames=new IOj();  
+  private OrderedNameMap columnNames=new OrderedNameMap();  
   /// <summary>
   /// This maps a lowercased xpath, with {key} replaced by "/index", to a lowercased column name;
   /// L() uses it to match flattened response names to columns.
   /// </summary>
-  private INq<string,string> xpathIndex=new INq<string,string>();
+  private TypedHashtable<string,string> xpathIndex=new TypedHashtable<string,string>();
 	
 	
   /// <summary>
@@ -397,7 +397,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       }else{
 
        //check the schema to ensure it matches the response structure
-        IOH elements=response.u("ews:*");
+        ObjectList elements=response.u("ews:*");
         for(int position=0;position<elements.u();position++){
           string name=(string)elements.m(position);//the xml items are 4 prefixed 
           name=ItW.V(name,4);//remove leading ews:
@@ -407,7 +407,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             // A repeated element is published as several "column#" values instead of a single
             // value.
             if(response.x(name)>1){
-              IOH values=response.u(name);
+              ObjectList values=response.u(name);
               foreach(var item in values){             
                   context.Ul(AL.fb(column+"#"),item.ToString());
               }
@@ -458,7 +458,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	        
 	      }else{
 			//get the names from the response
-			IOH names=response.u("*");
+			ObjectList names=response.u("*");
 			for(int position=0;position<names.u();position++){
 				string name=(string)names.m(position);
 				// Only names with both a prefix and a path separator can map to an indexed xpath.
@@ -496,7 +496,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// a collection that is supposed to infer a new table returns an empty key so it is not parsed again.
   /// </summary>
  
- 	private string BuildIndexKey(string name,ItemView response,IOH names){
+ 	private string BuildIndexKey(string name,ItemView response,ObjectList names){
     string key;
     // This branch handles a collection marker whose value names a known column. A trailing digit
     // in the value becomes a zero-based index, so "...3" gives "[2]".
@@ -651,7 +651,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //------------------------
     
     //if we get two, or find the recurrence type and duration we can start munging
-    IOH recurrences=response.u("recurrence_*recurrence"); 
+    ObjectList recurrences=response.u("recurrence_*recurrence"); 
 
     // Exactly two recurrence child elements mean one type plus one duration, in either order. The
     // two checks below cover both orders.

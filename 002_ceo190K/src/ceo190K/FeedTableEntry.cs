@@ -14,6 +14,6 @@ namespace ceo190K {
 		/// <summary>
 		/// Holds every attribute of the source element; gM() writes them out as extra columns.
 		/// </summary>
-		public IOj p = new IOj();
+		public OrderedNameMap p = new OrderedNameMap();
 	}
 }

@@ -4,7 +4,7 @@ namespace ceo190K {
             O = context;
             XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
-            IOj mappings = new IOj();
+            OrderedNameMap mappings = new OrderedNameMap();
             this.H();
             if (AL.x()) {
                 AL.mz(context, null);
@@ -70,7 +70,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, ResponseMessagePath, false);
                         parser.m(response);
-                        INb<OperationItem> errors = parser.Y();
+                        SimpleList<OperationItem> errors = parser.Y();
                         throw new OperationException("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
@@ -86,8 +86,8 @@ namespace ceo190K {
                     int fieldCount = O.ni("fieldname");
                     foreach (string folderType in b) {
                         parser = new XmlItemReader(O);
-                        mappings = new IOj();
-                        IOj aggregateMappings = new IOj();
+                        mappings = new OrderedNameMap();
+                        OrderedNameMap aggregateMappings = new OrderedNameMap();
                         string folderPath = RootFolderPath + "/Folders/" + folderType;
                         for (int index = 0; index < fieldCount; index++) {
                             string fieldName = O.Un("fieldname", index);
@@ -119,7 +119,7 @@ namespace ceo190K {
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
-                        INb<OperationItem> faults = parser.Y();
+                        SimpleList<OperationItem> faults = parser.Y();
                         ex = new OperationException("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
                     }
                     throw new WrappedOperationException(ex);

@@ -12,7 +12,7 @@ namespace ceo190K  {
 		public void R(OperationContext input) {
 			O = input;
 			XmlItemReader parser = new XmlItemReader(O);
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 
 			// Declare our variables
@@ -122,7 +122,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
@@ -154,7 +154,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

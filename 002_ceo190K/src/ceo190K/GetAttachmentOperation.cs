@@ -12,7 +12,7 @@ namespace ceo190K  {
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");
 			parser.A(true);
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 
 			// Declare our variables
@@ -78,7 +78,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
@@ -139,7 +139,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

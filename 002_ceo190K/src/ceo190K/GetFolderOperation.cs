@@ -14,7 +14,7 @@ namespace ceo190K  {
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");
 			parser.A(true);
-			IOj mappings = new IOj();
+			OrderedNameMap mappings = new OrderedNameMap();
 			this.H();
 
 			// Declare our variables
@@ -63,7 +63,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, ResponsePath, false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				
@@ -76,8 +76,8 @@ namespace ceo190K  {
 					string folderType = folderTypes[typeIndex];
 					// Mappings start fresh for each type so paths from one folder type do not
 					// carry over to the next pass.
-					mappings = new IOj();
-					IOj aggregateMappings = new IOj();
+					mappings = new OrderedNameMap();
+					OrderedNameMap aggregateMappings = new OrderedNameMap();
 					for (int index = 0; index < O.ni("fieldname"); index++) {
 						string fieldName = O.Un("fieldname", index);
 						// The {key} placeholder is removed because folder fields here are not
@@ -105,7 +105,7 @@ namespace ceo190K  {
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
-					INb<OperationItem> rows = parser.Y();
+					SimpleList<OperationItem> rows = parser.Y();
 					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

@@ -15,7 +15,7 @@ namespace ceo190K
          O = mirorelBox;
          XmlItemReader writer = new XmlItemReader(O);
 
-         IOj fieldXPathsByXPath = new IOj();
+         OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
          H();
 
@@ -188,19 +188,19 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
-               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
                throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
 
             }
             int fieldnameCount = O.ni("fieldname");
             // A fresh map and writer are made here so the error-path mappings above do not leak
             // into the row output.
-            fieldXPathsByXPath = new IOj();
+            fieldXPathsByXPath = new OrderedNameMap();
 
-            IOj fieldXPathsByAggregateName = new IOj();
-            IOj fieldXPathsByMimeContent= new IOj();
+            OrderedNameMap fieldXPathsByAggregateName = new OrderedNameMap();
+            OrderedNameMap fieldXPathsByMimeContent= new OrderedNameMap();
 
-            INb<string> inbox = new INb<string>();
+            SimpleList<string> inbox = new SimpleList<string>();
 
             writer = new XmlItemReader(O);
             int charCount = 0;
@@ -320,7 +320,7 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);
-               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
                e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
             throw new WrappedOperationException(e);

@@ -16,7 +16,7 @@ namespace ceo190K
             writer.o("ews");
             writer.A(true);
 
-            IOj fieldXPathsByXPath = new IOj();
+            OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
             H();
 
@@ -78,7 +78,7 @@ namespace ceo190K
                     // different elements.
                     writer.P(fieldXPathsByXPath, "/", false);
                     writer.m(responseString);
-                    INb<OperationItem> errorNodes = writer.Y() as INb<OperationItem>;
+                    SimpleList<OperationItem> errorNodes = writer.Y() as SimpleList<OperationItem>;
                     string errorString = "ExchangeError [<code>]";
                     string faultString = "";
                     OperationItem errorNode = errorNodes.FP(0);
@@ -123,7 +123,7 @@ namespace ceo190K
                     writer.o("");
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
-                    INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
+                    SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
                     e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
                 }
                 throw new WrappedOperationException(e);

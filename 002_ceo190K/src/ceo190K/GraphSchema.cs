@@ -94,7 +94,7 @@ namespace ceo190K {
     private string userId;
     private string groupId;
     private bool noCurrentUser;
-    public INq<string, string> s = new INq<string, string>();
+    public TypedHashtable<string, string> s = new TypedHashtable<string, string>();
     protected internal EvdeFen.Sql.SqlParser djv = null;
 
     public GraphQueryTranslator() {
@@ -291,7 +291,7 @@ namespace ceo190K {
       return result;
     }
 
-    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, INb<string> values) {
+    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
       if (!(AL.fM(column.GetExtraInfo("References")) && AL.fM(column.GetReference()))) {
         return;
       }
@@ -345,7 +345,7 @@ namespace ceo190K {
       return result;
     }
 
-    private INb<string> referencedColumns = new INb<string>();
+    private SimpleList<string> referencedColumns = new SimpleList<string>();
     private bool enabled = true;
     public bool A() {
       bool result = enabled;
@@ -355,7 +355,7 @@ namespace ceo190K {
   }
   internal class DependencyFilterDataAccess : EvdeFen.Sql.ProxyIDataAccess {
     protected internal ExchangeDataConnection i = null;
-    protected internal INq<string, ColumnCondition> dke = new INq<string, ColumnCondition>();
+    protected internal TypedHashtable<string, ColumnCondition> dke = new TypedHashtable<string, ColumnCondition>();
 
     public bool j = false;
 
@@ -387,7 +387,7 @@ namespace ceo190K {
         }
       }
 
-      dke = new INq<string, ColumnCondition>();
+      dke = new TypedHashtable<string, ColumnCondition>();
     }
     public virtual void B(EvdeFen.Sql.SQLQuery query, string tableName, string alias) {
       EvdeFen.Sql.SqlExpression criteria = query.GetQuery().GetSelect().GetCriteria();
@@ -396,7 +396,7 @@ namespace ceo190K {
         Y(criteria, alias);
       }
 
-      INb<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
+      SimpleList<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
       if (theTable != null && theTable.f() > 0) {
         bool theResult = false;
 
@@ -496,8 +496,8 @@ namespace ceo190K {
       }
       return theResult;
     }
-    public virtual INb<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
-      INb<DependencyFilterDataAccess.TableDependency> result = null;
+    public virtual SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      SimpleList<DependencyFilterDataAccess.TableDependency> result = null;
       return result;
     }
 
@@ -536,8 +536,8 @@ namespace ceo190K {
       EvdeFen.Sql.IResultSet result = base.ExecuteQuery(query, parameters, maxRows);
       return result;
     }
-    public override INb<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
-      INb<DependencyFilterDataAccess.TableDependency> result = new INb<DependencyFilterDataAccess.TableDependency>();
+    public override SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      SimpleList<DependencyFilterDataAccess.TableDependency> result = new SimpleList<DependencyFilterDataAccess.TableDependency>();
 
       if (this.statement != null) {
         EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.E(connection, statement.GetTableName());
@@ -593,10 +593,10 @@ namespace ceo190K {
 
   internal class GraphResources : IP {
 
-    private INq<string, string> translations = null;
+    private TypedHashtable<string, string> translations = null;
 
     protected internal GraphResources() {
-      translations = new INq<string, string>();
+      translations = new TypedHashtable<string, string>();
       translations.tk("Column {0} is required", "");
       translations.tk("Operator {0} not supported", "");
     }
@@ -659,10 +659,10 @@ namespace ceo190K {
   internal abstract class QuerySlicerBase : IQuerySlicer {
     protected internal EvdeFen.Sql.IDataConnection T;
 
-    protected internal INq<string, string[]> m =
-      new INq<string, string[]>();
-    protected internal INq<string, ColumnCondition> O =
-      new INq<string, ColumnCondition>();
+    protected internal TypedHashtable<string, string[]> m =
+      new TypedHashtable<string, string[]>();
+    protected internal TypedHashtable<string, ColumnCondition> O =
+      new TypedHashtable<string, ColumnCondition>();
     protected internal int K = -1;
     protected internal string i;
     public abstract void gk();
@@ -695,8 +695,8 @@ namespace ceo190K {
       return theResult;
     }
 
-    private INb<EvdeFen.Sql.SQLQuery> splitQueries
-      = new INb<EvdeFen.Sql.SQLQuery>();
+    private SimpleList<EvdeFen.Sql.SQLQuery> splitQueries
+      = new SimpleList<EvdeFen.Sql.SQLQuery>();
     private void SplitByColumnValues(EvdeFen.Sql.SQLQuery query) {
       EvdeFen.Sql.SqlParser theQuery = query.GetQuery();
 
@@ -711,7 +711,7 @@ namespace ceo190K {
             //loop .. for each column to assign
             string theCol = arrayOfStrings[index];
 
-            INb<string> columnValues = new INb<string>();
+            SimpleList<string> columnValues = new SimpleList<string>();
 
             if (K > 0) {
               QueryHelpers.H(criteria, columnValues, theCol, K);

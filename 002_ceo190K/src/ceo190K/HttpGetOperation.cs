@@ -57,7 +57,7 @@ namespace ceo190K {
 			context.Ul("content", content);
 			context.Uw("Get " + context.nU("url"), content);
 		}
-		private IOj cookies = new IOj();
-		private IOj headers = new IOj();
+		private OrderedNameMap cookies = new OrderedNameMap();
+		private OrderedNameMap headers = new OrderedNameMap();
 	}
 }

@@ -31,15 +31,15 @@ namespace ceo190K {
 
 			return result;
 		}
-		public static void u(OperationContext context, IOj cookies) {
+		public static void u(OperationContext context, OrderedNameMap cookies) {
 			string allCookies = "";
 			IOF names = cookies.N();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();
-				check = !(cookies.p(name) is IOH);
+				check = !(cookies.p(name) is ObjectList);
 				if (!check) {
-					IOH values = (IOH)cookies.p(name);
+					ObjectList values = (ObjectList)cookies.p(name);
 					for (int index = 0; index < values.u(); index++) {
 						string value = (string)values.B(index);
 						context.Ul("cookie:" + K(name) + "#", value);
@@ -55,14 +55,14 @@ namespace ceo190K {
 
 			context.Ul("allcookies", allCookies);
 		}
-		public static void x(OperationContext context, IOj headers) {
+		public static void x(OperationContext context, OrderedNameMap headers) {
 			IOF names = headers.N();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();
-				check = !(headers.p(name) is IOH);
+				check = !(headers.p(name) is ObjectList);
 				if (!check) {
-					IOH values = (IOH)headers.p(name);
+					ObjectList values = (ObjectList)headers.p(name);
 					for (int index = 0; index < values.u(); index++) {
 						string value = (string)values.B(index);
 						context.Ul("header:" + K(name) + "#", value);

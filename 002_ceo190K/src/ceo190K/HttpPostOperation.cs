@@ -160,8 +160,8 @@ namespace ceo190K {
 				context.Ul("ssl:subject", client.L());
 			}
 
-			IOj cookies = client.k();
-			IOj headers = client.F();
+			OrderedNameMap cookies = client.k();
+			OrderedNameMap headers = client.F();
 			HttpOperationHelpers.u(context, cookies);
 			HttpOperationHelpers.x(context, headers);
 			context.Ul("content", content);

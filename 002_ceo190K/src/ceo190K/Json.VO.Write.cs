@@ -3,7 +3,7 @@ using System;
 namespace ceo190K
 {
 	internal class Vt {
-		private IOH rootNodes;
+		private ObjectList rootNodes;
 		private JsonNode current;
 
 		protected internal bool a = false;
@@ -11,7 +11,7 @@ namespace ceo190K
 		protected internal bool J = true;
 
 		public Vt() {
-			rootNodes = new IOH();
+			rootNodes = new ObjectList();
 		}
 
 		public void B(bool c) {
@@ -159,7 +159,7 @@ namespace ceo190K
 													// Existing children are wrapped into one "Row" and a
 													// new empty "Row" is added, so the node now holds
 													// two rows.
-													JsonNode row = new JsonNode("Row", JsonNode.akk, new IOH(existing.E()));
+													JsonNode row = new JsonNode("Row", JsonNode.akk, new ObjectList(existing.E()));
 													existing.r(); existing.f(JsonNode.Q); existing.D(row);
 													row = new JsonNode("Row", "", JsonNode.akk);
 													existing.D(row);

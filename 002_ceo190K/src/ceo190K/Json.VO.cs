@@ -25,9 +25,9 @@ namespace ceo190K {
 
 		protected internal string amb;
 
-		protected internal IOj amc;
+		protected internal OrderedNameMap amc;
 
-		protected internal IOj amd;
+		protected internal OrderedNameMap amd;
 
 		private string columnTag;
 
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		internal bool amk = false;
 
-		protected internal IOj L;
+		protected internal OrderedNameMap L;
 
 		protected internal bool aml;
 
@@ -79,7 +79,7 @@ namespace ceo190K {
 
 		protected internal bool H;
 
-		public virtual void K(IOj columns) {
+		public virtual void K(OrderedNameMap columns) {
 			amc = this.W(columns, B);
 			I = columns != null && columns.o() > 0;
 		}
@@ -377,7 +377,7 @@ namespace ceo190K {
 					// Ordinal mapping lists each identified column at its position, then adds
 					// mapped columns that exist only in the row.
 					if (columnMapping == VO.P) {
-						IOj ordinals = new IOj();
+						OrderedNameMap ordinals = new OrderedNameMap();
 						for (int i = 0; i < aly.V(); i++) {
 							ordinals.j(aly.H(i), i); // All values will be mapped by ordinal
 						}

@@ -7,57 +7,57 @@ namespace ceo190K {
 
 	internal class MetadataDataAccess : EvdeFen.Sql.ProxyIDataAccess, EvdeFen.Sql.IQueryEvaluation
 	{
-		private static INb<EvdeFen.Sql.ColumnInfo> catalogsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> catalogsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> schemasColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> schemasColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> tablesViewsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> tablesViewsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> tablesColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> tablesColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> viewsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> viewsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> tableColumnsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> tableColumnsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> viewColumnsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> viewColumnsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> proceduresColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> proceduresColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> procedureParametersColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> procedureParametersColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> keyColumnsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> keyColumnsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> foreignKeysColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> foreignKeysColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> connectionPropsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> connectionPropsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> sqlInfoColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> sqlInfoColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> queryStatsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> queryStatsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> syncStatusColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> syncStatusColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> identityColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> identityColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> indexesColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> indexesColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> optionsColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> optionsColumns;
 
-		private static INb<EvdeFen.Sql.ColumnInfo> informationColumns;
+		private static SimpleList<EvdeFen.Sql.ColumnInfo> informationColumns;
 
-		private static IOj tablesViewsColumnIndex;
+		private static OrderedNameMap tablesViewsColumnIndex;
 
-		private static INb<ExtraColumn> customTableColumns;
+		private static SimpleList<ExtraColumn> customTableColumns;
 
-		private static INb<ExtraColumn> customViewColumns;
+		private static SimpleList<ExtraColumn> customViewColumns;
 
-		private static INb<ExtraColumn> customTables;
+		private static SimpleList<ExtraColumn> customTables;
 
-		private static INb<ExtraColumn> customViews;
+		private static SimpleList<ExtraColumn> customViews;
 
-		private static INb<ExtraColumn> customTablesViews;
+		private static SimpleList<ExtraColumn> customTablesViews;
 
-		private static INb<ExtraColumn> customCatalogs;
+		private static SimpleList<ExtraColumn> customCatalogs;
 
 		private static object syncRoot = new object();
 
@@ -316,7 +316,7 @@ namespace ceo190K {
 			}
 			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
 			EvdeFen.Sql.SqlTable table = select.GetTable();
-			INq<string, TableColumns> tableMetadata = new INq<string, TableColumns>();
+			TypedHashtable<string, TableColumns> tableMetadata = new TypedHashtable<string, TableColumns>();
 			condition = table != null && !AL.fM(table.GetName());
 			if (condition)
 			{
@@ -337,7 +337,7 @@ namespace ceo190K {
 			condition = PK.T(maxRows);
 			if (condition)
 			{
-				qg emptyResult = new qg(new INb<OperationItem>(), select, this.dataConnection, null);
+				qg emptyResult = new qg(new SimpleList<OperationItem>(), select, this.dataConnection, null);
 				return emptyResult;
 			}
 			string columnName = null;
@@ -386,7 +386,7 @@ namespace ceo190K {
 			}
 
 			object criteriaValue = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
-			INb<OperationItem> rows = null;
+			SimpleList<OperationItem> rows = null;
 			// A WHERE clause that evaluates to null or false skips every branch, so rows stays
 			// null and an empty result is returned below. A query with no WHERE clause always
 			// fetches.
@@ -533,7 +533,7 @@ namespace ceo190K {
 																if (condition)
 																{
 																	CF properties = ProviderInfo.f();
-																	INb<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
+																	SimpleList<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.B(); index++)
 																	{
 																		OperationItem property = properties.Y(index);
@@ -573,7 +573,7 @@ namespace ceo190K {
 																			// Name, ShortDescription, Type, Values, Default,
 																			// Category, Required, Value, IsSessionProperty and
 																			// IsSensitive.
-																			INb<string> sessionProperty = new INb<string>();
+																			SimpleList<string> sessionProperty = new SimpleList<string>();
 																			sessionProperty.Add(name);
 																			sessionProperty.Add("This is a session property, used to save information about this connection.");
 																			sessionProperty.Add("String");
@@ -658,11 +658,11 @@ namespace ceo190K {
 
 			// Rows is null when the criteria ruled everything out or the table name matched no
 			// branch; either way the caller gets an empty result, not an error.
-			qg result = new qg(rows ?? new INb<OperationItem>(), select, this.dataConnection, null);
+			qg result = new qg(rows ?? new SimpleList<OperationItem>(), select, this.dataConnection, null);
 			return result;
 		}
 
-		private INb<OperationItem> GetCatalogRows(INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetCatalogRows(SimpleList<ExtraColumn> extraColumns)
 		{
 			EvdeFen.Sql.CatalogInfo[] catalogs = null;
 			try
@@ -674,7 +674,7 @@ namespace ceo190K {
 				throw new OperationException("GetSchemas", AL.QK(ex), ex);
 			}
 
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = catalogs != null;
 			if (condition)
 			{
@@ -693,11 +693,11 @@ namespace ceo190K {
 					rows.Add(row);
 				}
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetSchemaRows(string catalogName)
+		private SimpleList<OperationItem> GetSchemaRows(string catalogName)
 		{
 			EvdeFen.Sql.SchemaInfo[] schemas = null;
 			try
@@ -709,7 +709,7 @@ namespace ceo190K {
 				throw new OperationException("GetCatalogs", AL.QK(ex), ex);
 			}
 
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = schemas != null;
 			if (condition)
 			{
@@ -721,11 +721,11 @@ namespace ceo190K {
 					rows.Add(row);
 				}
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, SimpleList<ExtraColumn> extraColumns)
 		{
 			Pr options = new Pr();
 			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
@@ -763,7 +763,7 @@ namespace ceo190K {
 			{
 				tables.j(5, this.tablePattern, "TableName");
 			}
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
 				OperationItem row = OY.G();
@@ -783,22 +783,22 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetIdentityRows()
+		private SimpleList<OperationItem> GetIdentityRows()
 		{
 			// Describes the outcome of the last write. With no stored result, the table is empty.
 			Lq lastResult = this.dataConnection.ii();
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = lastResult != null;
 			if (condition)
 			{
 				// This holds the first key column of the written table, or an empty string when
 				// there is none.
 				string keyColumn = f(lastResult.N(), this.dataConnection);
-				INb<OperationItem> entries = lastResult.u();
+				SimpleList<OperationItem> entries = lastResult.u();
 				string batch = lastResult.Q();
 				EvdeFen.Sql.SqlParser statement = lastResult.D();
 				string operation = "UNKNOWN";
@@ -927,15 +927,15 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetIndexRows(string catalog, string schema, string table)
+		private SimpleList<OperationItem> GetIndexRows(string catalog, string schema, string table)
 		{
 			YF indexes = null;
 			indexes = this.dataConnection.mg(catalog, schema, table);
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -962,14 +962,14 @@ namespace ceo190K {
 				row.yh("Ordinal_Position", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetViewRows(string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetViewRows(string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
 		{
 			tV views = this.dataConnection.r(catalog, schema, table);
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -1000,11 +1000,11 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
+		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
 			tV tables = this.dataConnection.g(catalog, schema, table, false);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1022,13 +1022,13 @@ namespace ceo190K {
 			{
 				tables.G();
 			}
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
 				// tablesViewsColumnIndex is only set inside GetTablesViewsMetadata. ExecuteQuery
 				// reaches this through GetColumns for a named table, which builds the index before
 				// any row is made.
-				IOH values = new IOH(tablesViewsColumnIndex.o());
+				ObjectList values = new ObjectList(tablesViewsColumnIndex.o());
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				values.Add(info.GetCatalogName());
 				values.Add(info.GetSchemaName());
@@ -1079,11 +1079,11 @@ namespace ceo190K {
 				OperationItem row = new PublishedItem(new ItemView("", new IrP(false, tablesViewsColumnIndex, values, null)), true);
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
 		{
 			TableColumns columns = new TableColumns();
 			bool condition = mode >= 2;
@@ -1137,8 +1137,8 @@ namespace ceo190K {
 				columns.j(5, this.columnPattern, "ColumnName");
 			}
 			string pseudoColumnsProperty = this.dataConnection.GetConnectionProperty("PseudoColumns");
-			INb<PseudoColumn> pseudoColumns = MetadataColumns.C(pseudoColumnsProperty, table);
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<PseudoColumn> pseudoColumns = MetadataColumns.C(pseudoColumnsProperty, table);
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < columns.B(); i++)
 			{
 				OperationItem row = OY.G();
@@ -1257,16 +1257,16 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
 		{
 			bool condition = keyType == 4;
 			if (condition)
 			{
-				INb<OperationItem> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
+				SimpleList<OperationItem> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
 				return result;
 			}
 			else
@@ -1274,20 +1274,20 @@ namespace ceo190K {
 				condition = keyType == 3;
 				if (condition)
 				{
-					INb<OperationItem> result = this.GetPrimaryKeyRows(catalog, schema, table);
+					SimpleList<OperationItem> result = this.GetPrimaryKeyRows(catalog, schema, table);
 					return result;
 				}
 				else
 				{
 					// Primary-key rows come first and foreign-key rows are appended after them.
-					INb<OperationItem> rows = this.GetPrimaryKeyRows(catalog, schema, table);
+					SimpleList<OperationItem> rows = this.GetPrimaryKeyRows(catalog, schema, table);
 					rows.N(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
 					return rows;
 				}
 			}
 		}
 
-		private INb<OperationItem> GetPrimaryKeyRows(string catalog, string schema, string table)
+		private SimpleList<OperationItem> GetPrimaryKeyRows(string catalog, string schema, string table)
 		{
 			TableColumns columns = this.dataConnection.mv(catalog, schema, table);
 			TableColumns keyColumns = new TableColumns();
@@ -1301,11 +1301,11 @@ namespace ceo190K {
 					keyColumns.E(info);
 				}
 			}
-			INb<OperationItem> result = ToPrimaryKeyRows(keyColumns.A());
+			SimpleList<OperationItem> result = ToPrimaryKeyRows(keyColumns.A());
 			return result;
 		}
 
-		private INb<OperationItem> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, INb<ExtraColumn> extraColumns)
+		private SimpleList<OperationItem> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
 		{
 			EvdeFen.Sql.ForeignKeyInfo[] foreignKeys = new EvdeFen.Sql.ForeignKeyInfo[0];
 			bool condition = keyType == 6;
@@ -1337,7 +1337,7 @@ namespace ceo190K {
 			}
 		}
 
-		private INb<OperationItem> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
+		private SimpleList<OperationItem> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
 		{
 			Or procedures = this.dataConnection.a(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
@@ -1357,7 +1357,7 @@ namespace ceo190K {
 			{
 				procedures.j(5, procedureType, "ProcedureType");
 			}
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedures.B(); i++)
 			{
 				OperationItem row = OY.G();
@@ -1369,11 +1369,11 @@ namespace ceo190K {
 				row.yh("ProcedureType", info.GetProcedureType());
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
+		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
 			Oq procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1398,7 +1398,7 @@ namespace ceo190K {
 			{
 				procedureParameters.j(5, parameterName, "ColumnName");
 			}
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedureParameters.B(); i++)
 			{
 				OperationItem row = OY.G();
@@ -1421,25 +1421,25 @@ namespace ceo190K {
 				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetQueryStatsRows(string connectionId, string id)
+		private SimpleList<OperationItem> GetQueryStatsRows(string connectionId, string id)
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			OI[] stats = OE.r(connectionId, id);
 			foreach (OI entry in stats)
 			{
 				rows.Add(ToQueryStatsRow(entry));
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> GetSyncStatusRows(string query)
+		private SimpleList<OperationItem> GetSyncStatusRows(string query)
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			EvdeFen.Sql.SqlReplicateStatement replicate = null;
 			// With no Query criterion, replicate stays null and the status for all replications is
 			// listed.
@@ -1483,7 +1483,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
@@ -1508,7 +1508,7 @@ namespace ceo190K {
 				bool condition = catalogsColumns == null;
 				if (condition)
 				{
-					catalogsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					catalogsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					catalogsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					EnsureCustomCatalogs();
@@ -1533,7 +1533,7 @@ namespace ceo190K {
 				bool condition = schemasColumns == null;
 				if (condition)
 				{
-					schemasColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					schemasColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1550,7 +1550,7 @@ namespace ceo190K {
 				bool condition = tablesViewsColumns == null;
 				if (condition)
 				{
-					tablesViewsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					tablesViewsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1573,7 +1573,7 @@ namespace ceo190K {
 					// Keys are lower-cased column names mapped to their position. Position i runs
 					// over every column added above, extras included, because ordinal counted all
 					// of them.
-					tablesViewsColumnIndex = new IOj();
+					tablesViewsColumnIndex = new OrderedNameMap();
 					for (int i = 0; i < ordinal; i++)
 					{
 						tablesViewsColumnIndex.j(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
@@ -1591,7 +1591,7 @@ namespace ceo190K {
 				bool condition = tablesColumns == null;
 				if (condition)
 				{
-					tablesColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					tablesColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1622,7 +1622,7 @@ namespace ceo190K {
 				bool condition = viewsColumns == null;
 				if (condition)
 				{
-					viewsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					viewsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1652,7 +1652,7 @@ namespace ceo190K {
 				bool condition = informationColumns == null;
 				if (condition)
 				{
-					informationColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					informationColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1677,7 +1677,7 @@ namespace ceo190K {
 				bool condition = tableColumnsColumns == null;
 				if (condition)
 				{
-					tableColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					tableColumnsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					EnsureCustomTableColumns();
 					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
 				}
@@ -1693,7 +1693,7 @@ namespace ceo190K {
 				bool condition = viewColumnsColumns == null;
 				if (condition)
 				{
-					viewColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					viewColumnsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					EnsureCustomViewColumns();
 					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
 				}
@@ -1702,7 +1702,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		private static void AddColumnsMetadata(INb<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, INb<ExtraColumn> extraColumns)
+		private static void AddColumnsMetadata(SimpleList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
 		{
 			int ordinal = 0;
 			list.Add(MetadataColumns.w(catalog, schema, table, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1723,7 +1723,7 @@ namespace ceo190K {
 			list.Add(MetadataColumns.w(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			IOj extraInfo = new IOj();
+			OrderedNameMap extraInfo = new OrderedNameMap();
 			extraInfo.j("IsPseudoColumn", "true");
 			// Only this column carries IsPseudoColumn extra info, so row filtering in
 			// GetColumnRows treats it as a pseudo column.
@@ -1745,7 +1745,7 @@ namespace ceo190K {
 				bool condition = identityColumns == null;
 				if (condition)
 				{
-					identityColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					identityColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1764,7 +1764,7 @@ namespace ceo190K {
 				bool condition = indexesColumns == null;
 				if (condition)
 				{
-					indexesColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					indexesColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1789,7 +1789,7 @@ namespace ceo190K {
 				bool condition = proceduresColumns == null;
 				if (condition)
 				{
-					proceduresColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					proceduresColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1809,7 +1809,7 @@ namespace ceo190K {
 				bool condition = procedureParametersColumns == null;
 				if (condition)
 				{
-					procedureParametersColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					procedureParametersColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1839,7 +1839,7 @@ namespace ceo190K {
 				bool condition = keyColumnsColumns == null;
 				if (condition)
 				{
-					keyColumnsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					keyColumnsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1866,7 +1866,7 @@ namespace ceo190K {
 				bool condition = foreignKeysColumns == null;
 				if (condition)
 				{
-					foreignKeysColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					foreignKeysColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1893,7 +1893,7 @@ namespace ceo190K {
 				bool condition = connectionPropsColumns == null;
 				if (condition)
 				{
-					connectionPropsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					connectionPropsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1918,7 +1918,7 @@ namespace ceo190K {
 				bool condition = sqlInfoColumns == null;
 				if (condition)
 				{
-					sqlInfoColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					sqlInfoColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1935,7 +1935,7 @@ namespace ceo190K {
 				bool condition = queryStatsColumns == null;
 				if (condition)
 				{
-					queryStatsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					queryStatsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1956,7 +1956,7 @@ namespace ceo190K {
 				bool condition = syncStatusColumns == null;
 				if (condition)
 				{
-					syncStatusColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					syncStatusColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -1982,7 +1982,7 @@ namespace ceo190K {
 				bool condition = optionsColumns == null;
 				if (condition)
 				{
-					optionsColumns = new INb<EvdeFen.Sql.ColumnInfo>();
+					optionsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
 					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
@@ -2028,18 +2028,18 @@ namespace ceo190K {
 		/// config gives an empty list, never null. Trailing tokens throw, and entries with an empty
 		/// side are skipped.
 		/// </summary>
-		private static INb<ExtraColumn> ParseExtraColumns(EvdeFen.Sql.DbOptions option)
+		private static SimpleList<ExtraColumn> ParseExtraColumns(EvdeFen.Sql.DbOptions option)
 		{
 			string[] values = ExchangeProviderConfig.G.GetConfigAsStringArray(option);
 			bool condition = values == null;
 			if (condition)
 			{
-				INb<ExtraColumn> empty = new INb<ExtraColumn>();
+				SimpleList<ExtraColumn> empty = new SimpleList<ExtraColumn>();
 				return empty;
 			}
 			else
 			{
-				INb<ExtraColumn> extraColumns = new INb<ExtraColumn>();
+				SimpleList<ExtraColumn> extraColumns = new SimpleList<ExtraColumn>();
 				foreach (string value in values)
 				{
 					EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(value);
@@ -2069,9 +2069,9 @@ namespace ceo190K {
 			}
 		}
 
-		private INb<OperationItem> ToForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignKeys, string foreignKeyType)
+		private SimpleList<OperationItem> ToForeignKeyRows(EvdeFen.Sql.ForeignKeyInfo[] foreignKeys, string foreignKeyType)
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
 			{
 				OperationItem row = OY.G();
@@ -2094,13 +2094,13 @@ namespace ceo190K {
 				row.yh("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private static INb<OperationItem> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
+		private static SimpleList<OperationItem> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)
 			{
 				OperationItem row = OY.G();
@@ -2118,7 +2118,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
@@ -2126,9 +2126,9 @@ namespace ceo190K {
 		/// Only LIKE and = are handled, and any other operator matches nothing. Rows whose cell is
 		/// null are always dropped.
 		/// </summary>
-		private static INb<OperationItem> FilterRows(string columnName, string op, string value, INb<OperationItem> rows)
+		private static SimpleList<OperationItem> FilterRows(string columnName, string op, string value, SimpleList<OperationItem> rows)
 		{
-			INb<OperationItem> filtered = new INb<OperationItem>();
+			SimpleList<OperationItem> filtered = new SimpleList<OperationItem>();
 			foreach (OperationItem row in rows)
 			{
 				string cell = row.nX(columnName);
@@ -2156,13 +2156,13 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<OperationItem> result = filtered;
+			SimpleList<OperationItem> result = filtered;
 			return result;
 		}
 
-		private INb<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, ExchangeDataConnection connection)
+		private SimpleList<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, ExchangeDataConnection connection)
 		{
-			INb<OperationItem> rows = this.BuildSqlInfoRows(connection);
+			SimpleList<OperationItem> rows = this.BuildSqlInfoRows(connection);
 			// Only a single column-to-value comparison is applied. Any other WHERE shape returns
 			// all rows unfiltered.
 			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
@@ -2174,7 +2174,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						INb<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						SimpleList<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 						return filtered;
 					}
 					catch (System.Exception ex)
@@ -2187,9 +2187,9 @@ namespace ceo190K {
 			return rows;
 		}
 
-		private static INb<OperationItem> GetOptionRows(EvdeFen.Sql.SqlConditionNode criteria)
+		private static SimpleList<OperationItem> GetOptionRows(EvdeFen.Sql.SqlConditionNode criteria)
 		{
-			INb<OperationItem> rows = BuildOptionRows();
+			SimpleList<OperationItem> rows = BuildOptionRows();
 			bool condition = criteria is EvdeFen.Sql.SqlCriteria;
 			if (condition)
 			{
@@ -2199,7 +2199,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						INb<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
+						SimpleList<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 						return filtered;
 					}
 					catch (System.Exception ex)
@@ -2212,9 +2212,9 @@ namespace ceo190K {
 			return rows;
 		}
 
-		private INb<OperationItem> GetInformationRows()
+		private SimpleList<OperationItem> GetInformationRows()
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			OperationItem row = OY.G();
 			row.yh("Product", ProviderInfo.T("Product"));
 			row.yh("Version", ProviderInfo.T("Version"));
@@ -2227,13 +2227,13 @@ namespace ceo190K {
 			row.yh("DataSyncVersion", ProviderInfo.T("DataSyncVersion"));
 			row.yh("DataSyncCategory", ProviderInfo.T("DataSyncCategory"));
 			rows.Add(row);
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private INb<OperationItem> BuildSqlInfoRows(ExchangeDataConnection connection)
+		private SimpleList<OperationItem> BuildSqlInfoRows(ExchangeDataConnection connection)
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			string aggregateFunctions = "";
 			// Each capability row reads the connection's own flags, so results differ per
 			// connection.
@@ -2344,13 +2344,13 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
 			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
-		private static INb<OperationItem> BuildOptionRows()
+		private static SimpleList<OperationItem> BuildOptionRows()
 		{
-			INb<OperationItem> rows = new INb<OperationItem>();
+			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			// Only string, bool and int values are listed, plus string arrays joined by a comma.
 			// Other types and unset options are skipped.
 			System.Array options = System.Enum.GetValues(typeof(EvdeFen.Sql.DbOptions));
@@ -2391,7 +2391,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			INb<OperationItem> result = rows;
+			SimpleList<OperationItem> result = rows;
 			return result;
 		}
 
@@ -2568,11 +2568,11 @@ namespace ceo190K {
 			return result;
 		}
 
-		private static INb<ExtraColumn> MergeTablesViewsColumns()
+		private static SimpleList<ExtraColumn> MergeTablesViewsColumns()
 		{
 			EnsureCustomTables();
 			EnsureCustomViews();
-			INb<ExtraColumn> merged = new INb<ExtraColumn>();
+			SimpleList<ExtraColumn> merged = new SimpleList<ExtraColumn>();
 			foreach (ExtraColumn extraColumn in customTables)
 			{
 				merged.Add(extraColumn);
@@ -2581,7 +2581,7 @@ namespace ceo190K {
 			{
 				merged.Add(extraColumn);
 			}
-			INb<ExtraColumn> result = merged;
+			SimpleList<ExtraColumn> result = merged;
 			return result;
 		}
 

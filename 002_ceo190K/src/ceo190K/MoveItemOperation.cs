@@ -27,7 +27,7 @@ namespace ceo190K
          O = mirorelBox;
          XmlItemReader writer = new XmlItemReader(mirorelBox);
          writer.o("ews");
-         IOj fieldXPathsByXPath = new IOj();
+         OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
          // set up variables
          H();
@@ -139,7 +139,7 @@ namespace ceo190K
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
-               INb<OperationItem> responseCodeErrorCnodes = writer.Y() as INb<OperationItem>;
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
                e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
             }
             throw new WrappedOperationException(e);

@@ -232,11 +232,11 @@ namespace ceo190K {
         }
 
         protected internal virtual void AddTableColumns(EdmModel metadata, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
-            INb<ODataColumn> columns = new INb<ODataColumn>();
+            SimpleList<ODataColumn> columns = new SimpleList<ODataColumn>();
 
             foreach (EdmProperty property in entity.K) {
                 // Top-level properties start with an empty prefix and a fresh visited map.
-                y(columns, metadata, table, entity, property, "", "", true, this.ResolveTableName(ODataRequestBuilder.bL(table)), new INq<string, bool>(), entityType);
+                y(columns, metadata, table, entity, property, "", "", true, this.ResolveTableName(ODataRequestBuilder.bL(table)), new TypedHashtable<string, bool>(), entityType);
             }
 
             // Linked columns for navigation properties follow all property columns.
@@ -270,17 +270,17 @@ namespace ceo190K {
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
                         viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.fi(viewName) : viewName);
-                        INb<ODataColumn> columns = new INb<ODataColumn>();
+                        SimpleList<ODataColumn> columns = new SimpleList<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
                         EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
                         if (target == null) {
                             continue;
                         }
-                        this.AddBaseTypeColumns(columns, metadata, link.K, target, null, "", "", true, viewName, new INq<string, bool>(), target.M);
+                        this.AddBaseTypeColumns(columns, metadata, link.K, target, null, "", "", true, viewName, new TypedHashtable<string, bool>(), target.M);
 
                         foreach (EdmProperty property in target.K) {
-                            y(columns, metadata, link.K, target, property, "", "", true, viewName, new INq<string, bool>(), target.M);
+                            y(columns, metadata, link.K, target, property, "", "", true, viewName, new TypedHashtable<string, bool>(), target.M);
                         }
 
                         // Parent key columns are added only when link.Q is false.
@@ -305,7 +305,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddParentKeyColumns(EdmModel metadata, string parentTable, EdmEntityType target, string viewName, INb<ODataColumn> columns, EdmEntityType parentEntity) {
+        protected internal void AddParentKeyColumns(EdmModel metadata, string parentTable, EdmEntityType target, string viewName, SimpleList<ODataColumn> columns, EdmEntityType parentEntity) {
             // Parent base types are resolved first, by direct key lookup in each schema, so
             // inherited keys are included.
             if (!AL.fM(parentEntity.k)) {
@@ -340,11 +340,11 @@ namespace ceo190K {
             }
         }
 
-        private void CopyExtraProperties(ODataColumn column, INq<string, string> properties) {
+        private void CopyExtraProperties(ODataColumn column, TypedHashtable<string, string> properties) {
             IOF keys = properties.I();
             while (keys.nM()) {
                 if (column.dgm == null) {
-                    column.dgm = new INq<string, string>();
+                    column.dgm = new TypedHashtable<string, string>();
                 }
 
                 string key = (string)keys.nd();
@@ -352,7 +352,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal void AddBaseTypeColumns(INb<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+        protected internal void AddBaseTypeColumns(SimpleList<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, TypedHashtable<string, bool> visited, string entityType) {
             if (!AL.fM(entity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(root, entity.k);
@@ -369,7 +369,7 @@ namespace ceo190K {
             }
         }
 
-        public void y(INb<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, INq<string, bool> visited, string entityType) {
+        public void y(SimpleList<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, TypedHashtable<string, bool> visited, string entityType) {
             if (property.t != null && !property.P && !(property.t is EdmEnumType)) {
                 string complexTypeName = property.t.i + "." + property.t.k;
                 // The visited map stops endless recursion when a complex type contains itself.
@@ -395,7 +395,7 @@ namespace ceo190K {
         /// When the list is not empty, key columns are put at the front. Because each one goes to
         /// index 0, keys end up in reverse order. For keys A then B the list starts B, A.
         /// </summary>
-        private void InsertColumn(ODataColumn column, INb<ODataColumn> columns) {
+        private void InsertColumn(ODataColumn column, SimpleList<ODataColumn> columns) {
             if (column.dgi && columns.f() > 0) {
                 columns.A(0, column);
             } else {
@@ -520,7 +520,7 @@ namespace ceo190K {
             return column;
         }
 
-        public void A(INb<ODataColumn> columns, EdmModel metadata, EdmNavigationProperty navProperty, string table, EdmEntityType entity, EdmEntitySet link) {
+        public void A(SimpleList<ODataColumn> columns, EdmModel metadata, EdmNavigationProperty navProperty, string table, EdmEntityType entity, EdmEntitySet link) {
             ODataColumn column = new ODataColumn();
             column.f = navProperty.P;
             column.I = this.ResolveTableName(ODataRequestBuilder.bL(table));
@@ -645,7 +645,7 @@ namespace ceo190K {
             return result;
         }
 
-        protected internal virtual void AddCustomColumns(INb<OperationItem> columns, string table) {
+        protected internal virtual void AddCustomColumns(SimpleList<OperationItem> columns, string table) {
         }
 
         private void AddIdPseudoColumn(string entityType, string table, string schemaNamespace) {
@@ -917,9 +917,9 @@ namespace ceo190K {
         protected internal string entitySetName = "";
         protected internal string odataTableName = "";
         protected internal string entityTypeName = "";
-        protected internal INb<OperationItem> resultColumns = new INb<OperationItem>();
-        protected internal INb<string> usedColumnNames = new INb<string>();
-        protected internal INq<string, string> hrefTableNames = new INq<string, string>();
+        protected internal SimpleList<OperationItem> resultColumns = new SimpleList<OperationItem>();
+        protected internal SimpleList<string> usedColumnNames = new SimpleList<string>();
+        protected internal TypedHashtable<string, string> hrefTableNames = new TypedHashtable<string, string>();
         protected internal bool navigationPropertiesAsViews = true;
         protected internal bool supportsExpand = true;
         protected internal bool includeLinkedColumns = true;
@@ -927,7 +927,7 @@ namespace ceo190K {
         private string defaultColumnSize = "";
         private bool isResourceUrl = false;
         private string lastEntityName = "";
-        protected internal INq<string, string> realTableNames = new INq<string, string>();
+        protected internal TypedHashtable<string, string> realTableNames = new TypedHashtable<string, string>();
 
         public ODataMetadataBuilder() {
         }

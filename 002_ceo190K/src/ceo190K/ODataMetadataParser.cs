@@ -8,7 +8,7 @@ namespace ceo190K {
         internal XmlEventReader B = null;
         private string currentPath = "";
         private string currentText = "";
-        private IOH pendingComplexTypes = new IOH();
+        private ObjectList pendingComplexTypes = new ObjectList();
         private System.Exception parseError = null;
         private EdmAssociation currentAssociation = null;
         private EdmEntityType currentEntityType = null;
@@ -709,7 +709,7 @@ namespace ceo190K {
         }
 
         private static ODataList<string> propertyAttributes = new ODataList<string>();
-        private static INq<string, ODataCapabilities> capabilityCache = new INq<string, ODataCapabilities>();
+        private static TypedHashtable<string, ODataCapabilities> capabilityCache = new TypedHashtable<string, ODataCapabilities>();
     }
 
 }

@@ -172,7 +172,7 @@ namespace ceo190K {
             // The client-side page counter starts one past the current offset. Each page taken
             // from it increments it, so tokens run deb+1, deb+2 and so on.
             nextOffset = deb + 1;
-            INb<ColumnInfo> keyColumns = new INb<ColumnInfo>();
+            SimpleList<ColumnInfo> keyColumns = new SimpleList<ColumnInfo>();
             if (!dda) {
                 TextBuilder keyNames = new TextBuilder();
                 TextBuilder keyTypes = new TextBuilder();
@@ -423,7 +423,7 @@ namespace ceo190K {
         /// it stays false.
         /// </summary>
         private bool ApplyParentFilter(OperationContext query, OperationItem parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
-            INq<String, ODataColumn> filters = new INq<String, ODataColumn>();
+            TypedHashtable<String, ODataColumn> filters = new TypedHashtable<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
             String entitySet = ItW.V(tableHref, tableHref.LastIndexOf('/') + 1);
             String parentName = null;
@@ -464,7 +464,7 @@ namespace ceo190K {
                     parameters.yh("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
             }
         }
-        private static void CollectParentKeys(ColumnInfo[] columns, INq<String, String> values, OperationItem parameters) {
+        private static void CollectParentKeys(ColumnInfo[] columns, TypedHashtable<String, String> values, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
@@ -473,7 +473,7 @@ namespace ceo190K {
                 }
             }
         }
-        private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, INq<String, String> values) {
+        private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, TypedHashtable<String, String> values) {
             foreach (ColumnInfo column in columns) {
                 if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)
@@ -512,7 +512,7 @@ namespace ceo190K {
             if (result == null)
                 return;
             if (isFirstPage && parser != null && result.ne()) {
-                IOj values = (IOj)result.nc();
+                OrderedNameMap values = (OrderedNameMap)result.nc();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
                     values.j("count", values.p("odata:count"));
                 QueryHelpers.TG(result, parser.GetStatement().GetColumns());
@@ -526,7 +526,7 @@ namespace ceo190K {
                 // A new next link is taken only when none is pending or a rabbithole is queued. A
                 // page link and a queued rabbithole are combined as "rabbithole=link|rest".
                 if ((AL.fM(nextPage) || !AL.fM(rabbitHole)) && result.ne()) {
-                    IOH rows = (IOH)result.nt();
+                    ObjectList rows = (ObjectList)result.nt();
                     if (ddw)
                         nextPage = ODataRequestBuilder.L(result, w);
                     else {
@@ -609,8 +609,8 @@ namespace ceo190K {
         protected internal int ddv = 0;
         protected internal bool ddw = false;
         protected internal bool ddx = false;
-        protected internal INq<String, String> j = new INq<String, String>();
-        protected internal INb<String> p = new INb<String>();
+        protected internal TypedHashtable<String, String> j = new TypedHashtable<String, String>();
+        protected internal SimpleList<String> p = new SimpleList<String>();
         protected internal String ddy = "";
         private OperationItem lastResult = null;
         protected internal bool dea = false;
@@ -624,7 +624,7 @@ namespace ceo190K {
         private String nextPage = "";
         private String currentPage = "";
         private String rabbitHole = "";
-        private INq<String, String> columnMap = new INq<String, String>();
+        private TypedHashtable<String, String> columnMap = new TypedHashtable<String, String>();
         private SqlParser parser = null;
     }
 }

@@ -180,7 +180,7 @@ namespace ceo190K
         /// </summary>
         public void Pt(string[] columns)
         {
-            this.customFilterColumns = new INb<string>();
+            this.customFilterColumns = new SimpleList<string>();
             foreach (string column in columns)
             {
                 this.customFilterColumns.Add(column.ToLower());
@@ -310,8 +310,8 @@ namespace ceo190K
         /// </summary>
         protected internal virtual string PE(SqlQueryStatement statement)
         {
-            INb<string> selected = new INb<string>();
-            INb<string> unselected = new INb<string>();
+            SimpleList<string> selected = new SimpleList<string>();
+            SimpleList<string> unselected = new SimpleList<string>();
             TextBuilder select = new TextBuilder();
             TextBuilder compute = new TextBuilder();
             for (int index = 0; index < this.C.B(); index++)
@@ -391,7 +391,7 @@ namespace ceo190K
         /// Adds a plain column to the select. Unknown columns, pseudo-columns, navigation columns
         /// and columns from other tables are ignored.
         /// </summary>
-        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, INb<string> selected, INb<string> unselected, TextBuilder select)
+        protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
         {
             SqlTable table = statement.GetResolvedTable(column.GetTableName());
             if (!((CN<ColumnInfo>)this.C).H(column.GetColumnName()))
@@ -520,7 +520,7 @@ namespace ceo190K
         /// <summary>
         /// Walks formula arguments recursively so that every column a formula uses is selected.
         /// </summary>
-        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, INb<string> selected, INb<string> unselected, TextBuilder select)
+        protected internal virtual void D(SqlQueryStatement statement, SqlFormulaColumn formula, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
         {
             foreach (SqlExpression parameter in formula.GetParameters())
             {
@@ -618,7 +618,7 @@ namespace ceo190K
         /// and from version 4 on they go to the expand's nested $select. Navigation columns are
         /// never selected directly.
         /// </summary>
-        protected internal virtual void eq(ColumnInfo column, string columnName, TextBuilder select, INb<string> selected)
+        protected internal virtual void eq(ColumnInfo column, string columnName, TextBuilder select, SimpleList<string> selected)
         {
             if (this.dfe)
             {
@@ -660,7 +660,7 @@ namespace ceo190K
         private string BuildOrderBy(SqlQueryStatement statement)
         {
             TextBuilder orderBy = new TextBuilder();
-            INq<string, string> aliases = null;
+            TypedHashtable<string, string> aliases = null;
             if (this.dfb)
             {
                 aliases = S(statement.GetColumns(), this.aggregateFunctions);
@@ -671,7 +671,7 @@ namespace ceo190K
                 string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
                 if (!AL.fM(path))
                 {
-                    ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (INb<string>)null);
+                    ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (SimpleList<string>)null);
                 }
             }
 
@@ -685,7 +685,7 @@ namespace ceo190K
         /// column sort. The aliases map is only built when dfb is set, and aggregate sort keys
         /// depend on it.
         /// </summary>
-        public static string U(SqlOrderSpec spec, TableColumns columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, INq<string, string> aliases)
+        public static string U(SqlOrderSpec spec, TableColumns columns, string navigationPath, string navigationMode, bool plainQuery, string[] functions, TypedHashtable<string, string> aliases)
         {
             string orderBy = null;
             if (spec.GetExpr() is SqlGeneralColumn)
@@ -830,7 +830,7 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual ODataQueryTranslator.ex V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, INq<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.ex V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
         {
             ODataQueryTranslator.ex result = ex.eval;
             if (expression is SqlCondition)
@@ -1602,7 +1602,7 @@ namespace ceo190K
         /// matched through the key that j builds. An aggregate that is missing from SELECT is an
         /// error, because the $apply output only exposes aliases.
         /// </summary>
-        private eM ResolveFormulaOperand(SqlFormulaColumn formula, INq<string, string> aliases)
+        private eM ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
         {
             eM operand = new eM();
             operand.D = QueryHelpers.Gl.FORMULA;
@@ -1692,7 +1692,7 @@ namespace ceo190K
             string having = null;
             if (this.dfb && ((SqlSelectStatement)statement).GetHavingClause() != null)
             {
-                INq<string, string> aliases = S(statement.GetColumns(), this.aggregateFunctions);
+                TypedHashtable<string, string> aliases = S(statement.GetColumns(), this.aggregateFunctions);
                 TextBuilder key = new TextBuilder();
                 foreach (SqlColumn column in statement.GetColumns())
                 {
@@ -1714,9 +1714,9 @@ namespace ceo190K
             return having;
         }
 
-        public static INq<string, string> S(SqlCollection<SqlColumn> columns, string[] functions)
+        public static TypedHashtable<string, string> S(SqlCollection<SqlColumn> columns, string[] functions)
         {
-            INq<string, string> aliases = new INq<string, string>();
+            TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
             TextBuilder key = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
@@ -2547,7 +2547,7 @@ namespace ceo190K
         private string[] aggregateFunctions = Vtd.dcu;
         private ODataQueryTranslator.eK countMode = ODataQueryTranslator.eK.calcNone;
         protected internal TableColumns C = null;
-        private INb<string> customFilterColumns = null;
+        private SimpleList<string> customFilterColumns = null;
         private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
         private ODataQueryTranslator.eC keyLookup = new ODataQueryTranslator.eC();
         private bool filterPushedDown = true;
@@ -2756,7 +2756,7 @@ namespace ceo190K
 
             public int KeyColumnCount = 0;
             public int MatchedKeyCount = 0;
-            public INq<ColumnInfo, string> KeyValues = new INq<ColumnInfo, string>();
+            public TypedHashtable<ColumnInfo, string> KeyValues = new TypedHashtable<ColumnInfo, string>();
             public eC()
             {
             }

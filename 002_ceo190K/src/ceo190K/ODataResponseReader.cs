@@ -50,8 +50,8 @@ namespace ceo190K {
         public bool IsRequired = false;
         public bool IsPseudoColumn = false;
         public bool IsComplex = false;
-        public INq<string, string> Properties = null;
-        public INq<string, ODataColumn> ChildColumns = null;
+        public TypedHashtable<string, string> Properties = null;
+        public TypedHashtable<string, ODataColumn> ChildColumns = null;
         public ODataColumn() {
         }
         /// <summary>
@@ -152,7 +152,7 @@ namespace ceo190K {
         /// </summary>
         private Exception error = null;
         private bool useIdUrl = false;
-        private INq<string, string> parentIds = new INq<string, string>();
+        private TypedHashtable<string, string> parentIds = new TypedHashtable<string, string>();
         public bool Enabled = true;
         public bool Handled = false;
         public string CollectionFormat = "";
@@ -362,12 +362,12 @@ namespace ceo190K {
         public void gM() {
             this.gg();
         }
-        private void AddIdPaths(IOj map, string path) {
+        private void AddIdPaths(OrderedNameMap map, string path) {
             map.j(path + "/__metadata/uri", "id");
             map.j(path + "/__metadata/id", "id");
             map.j(path + "/[@odata.id]", "id");
         }
-        private void AddEtagPaths(IOj map, string path) {
+        private void AddEtagPaths(OrderedNameMap map, string path) {
             map.j(path + "/__metadata/etag", "entry:entry_etag");
             map.j(path + "/[@odata.etag]", "entry:entry_etag");
         }
@@ -375,8 +375,8 @@ namespace ceo190K {
         /// When subPaths has entries, the etag, id and collection mappings are attached to the
         /// navigated child entries and not to the parent entries.
         /// </summary>
-        private void AddEntryPaths(IOj map, INb<string> repeatPaths, INb<string> subPaths, IOj collectionMap, string[] collections) {
-            INb<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+        private void AddEntryPaths(OrderedNameMap map, SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
+            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
             string path;
             string name;
             ItE<string> enumerator = paths.C();
@@ -406,8 +406,8 @@ namespace ceo190K {
         /// XML form of the collection mapping. In Atom entries the properties sit under
         /// content/properties, so the path differs from JSON.
         /// </summary>
-        private void AddXmlCollectionPaths(INb<string> repeatPaths, INb<string> subPaths, IOj collectionMap, string[] collections) {
-            INb<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+        private void AddXmlCollectionPaths(SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
+            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
             string path, name;
             ItE<string> enumerator = paths.C();
             try {
@@ -435,10 +435,10 @@ namespace ceo190K {
             if (!AL.fM(settings.nU("collections"))) {
                 collections = AL.mm(settings.nU("collections"), true);
             }
-            IOj map = new IOj();
-            IOj collectionMap = new IOj();
-            INb<string> repeatPaths = new INb<string>();
-            INb<string> subPaths = new INb<string>();
+            OrderedNameMap map = new OrderedNameMap();
+            OrderedNameMap collectionMap = new OrderedNameMap();
+            SimpleList<string> repeatPaths = new SimpleList<string>();
+            SimpleList<string> subPaths = new SimpleList<string>();
             // Navigation parent types are turned into their top-level equivalents, because the
             // JSON body of a navigation response has the same shape as an entity set or singleton.
             if (this.parentType.Equals("NavigationCollection")) {
@@ -591,7 +591,7 @@ namespace ceo190K {
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
                 if (AL.tH(dfv.nU("setrepeatnameelementmap"), false)) {
-                    IOj repeatNameMap = new IOj();
+                    OrderedNameMap repeatNameMap = new OrderedNameMap();
                     for (int index = 0; index < settings.ni("repeatnameelementmap:path"); index++) {
                         repeatNameMap.j("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
                     }
@@ -605,7 +605,7 @@ namespace ceo190K {
         /// Adds one mapping per "renamepath" entry under the given prefix. Each renamepath is
         /// paired with the "rename" value at the same index.
         /// </summary>
-        private static void AddRenamePaths(OperationContext settings, string prefix, IOj map) {
+        private static void AddRenamePaths(OperationContext settings, string prefix, OrderedNameMap map) {
             if (settings.ni("renamepath") > 0) {
                 for (int index = 0; index < settings.ni("renamepath"); index++) {
                     map.j(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
@@ -627,10 +627,10 @@ namespace ceo190K {
             if (!AL.fM(settings.nU("collections"))) {
                 collections = AL.mm(settings.nU("collections"), true);
             }
-            IOj map = new IOj();
-            IOj collectionMap = new IOj();
-            INb<string> repeatPaths = new INb<string>();
-            INb<string> subPaths = new INb<string>();
+            OrderedNameMap map = new OrderedNameMap();
+            OrderedNameMap collectionMap = new OrderedNameMap();
+            SimpleList<string> repeatPaths = new SimpleList<string>();
+            SimpleList<string> subPaths = new SimpleList<string>();
             // Feed-level links are captured as link_rel and link_href columns.
             map.j("/feed/link@rel", "link_rel");
             map.j("/feed/link@href", "link_href");
@@ -711,8 +711,8 @@ namespace ceo190K {
         /// Capture is turned off after one read, so only the first response is recorded.
         /// </summary>
         public void cy(OperationContext settings) {
-            IOj headers = null;
-            IOj cookies = null;
+            OrderedNameMap headers = null;
+            OrderedNameMap cookies = null;
             int index;
             if (this.captureHeaders) {
                 headers = this.connection.F();
@@ -721,8 +721,8 @@ namespace ceo190K {
             }
             index = 0;
             if (headers != null) {
-                IOj columns = (IOj)settings.qX().nc();
-                IOH values = (IOH)settings.qX().nt();
+                OrderedNameMap columns = (OrderedNameMap)settings.qX().nc();
+                ObjectList values = (ObjectList)settings.qX().nt();
                 // The fullurl column is added once. Its value list is padded with nulls up to the
                 // new column's position so the url lines up with it. For example, with 3 columns
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
@@ -757,16 +757,16 @@ namespace ceo190K {
             }
             settings.qP();
         }
-        public void cF(INb<OperationItem> rows) {
+        public void cF(SimpleList<OperationItem> rows) {
         }
     }
     /// <summary>
     /// Supplies Japanese translations of the connector's error messages.
     /// </summary>
     internal class ODataResources : IP {
-        private INq<string, string> translations = null;
+        private TypedHashtable<string, string> translations = null;
         protected internal ODataResources() {
-            translations = new INq<string, string>();
+            translations = new TypedHashtable<string, string>();
             translations.tk("Invalid parameter. Use the syntax paramname=value.", "無効なパラメーターです。構文paramname=valueを使用してください。");
             translations.tk("An error occurred while reading the metadata. There is a mismatch in the number of ReferentialConstraint properties for the table.", "メタデータの読み取り中にエラーが発生しました。テーブルのReferentialConstraintプロパティの数に不一致があります。");
             translations.tk("Unable to find the table {0}.", "テーブル{0}が見つかりません。");
@@ -830,13 +830,13 @@ namespace ceo190K {
         public void u() {
             if (((nextPageBuilder.T() > 0 || NextLink != null) && ail.u() > 0)) {
                 nextPageBuilder.lq((nextPageBuilder.T() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
-                int count = ((IOH)ail.x()).u();
+                int count = ((ObjectList)ail.x()).u();
                 while (count < aik.o()) {
-                    ((IOH)ail.x()).Add(null);
+                    ((ObjectList)ail.x()).Add(null);
                     count++;
                 }
                 aik.j("meta:nextpage", aik.o());
-                ((IOH)ail.x()).Add(nextPageBuilder.ToString());
+                ((ObjectList)ail.x()).Add(nextPageBuilder.ToString());
             }
             // The row count is taken before the base reader is finished, so gg can tell whether
             // the page was empty.

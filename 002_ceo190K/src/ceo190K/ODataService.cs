@@ -16,7 +16,7 @@ namespace ceo190K {
             internal class ODataService
             {
                 protected internal OperationContext dfv;
-                protected internal INq<string, ODataColumn> u = new INq<string, ODataColumn>();
+                protected internal TypedHashtable<string, ODataColumn> u = new TypedHashtable<string, ODataColumn>();
                 protected internal string dfw = "utf-8";
                 protected internal string J = "";
                 protected internal string dfx = "";
@@ -478,7 +478,7 @@ namespace ceo190K {
                     parts.T();
 
                     string format = "";
-                    IOH contents = new IOH();
+                    ObjectList contents = new ObjectList();
 
                     for(int index = 0; index < parts.p(); index++) {
                         string part = AL.QX(parts.T(index));
@@ -555,8 +555,8 @@ namespace ceo190K {
 
                     string contentType = response.L.M();
 
-                    INb<string> repeatPaths = new INb<string>();
-                    IOj columns = new IOj();
+                    SimpleList<string> repeatPaths = new SimpleList<string>();
+                    OrderedNameMap columns = new OrderedNameMap();
 
                     if(contentType.Contains("json")) {
                         JsonRowReader jsonReader = new JsonRowReader(dfv);
@@ -891,7 +891,7 @@ namespace ceo190K {
                                         parent = new ODataColumn();
                                         parent.f = part;
                                         parent.h = typeParts [ level ];
-                                        parent.T = new INq<string,ODataColumn>();
+                                        parent.T = new TypedHashtable<string,ODataColumn>();
                                         u.tk(parent.f,parent);
                                     }else{
                                         if(parent.T.ContainsKey(part)) {
@@ -900,7 +900,7 @@ namespace ceo190K {
                                             ODataColumn child = new ODataColumn();
                                             child.f = part;
                                             child.h = typeParts [ level ];
-                                            child.T = new INq<string,ODataColumn>();
+                                            child.T = new TypedHashtable<string,ODataColumn>();
                                             parent.T.tk(child.f,child);
                                             parent = child;
                                         }

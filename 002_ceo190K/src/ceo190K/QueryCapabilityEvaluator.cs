@@ -73,7 +73,7 @@ namespace ceo190K {
 							dfo.Y(a);
 							dfo.j("4.0");
 							dfo.N(dfl);
-							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new INq<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
+							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
 								dfo.PY(ItW.V(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
@@ -255,7 +255,7 @@ namespace ceo190K {
 		private string tableKind = null;
 		private string tableHref = null;
 		private string[] functionNames = null;
-		private INq<string, string> columnAliases = null;
+		private TypedHashtable<string, string> columnAliases = null;
 		protected internal ODataQueryTranslator dfo = new ODataQueryTranslator();
 	}
 }

@@ -285,7 +285,7 @@ namespace ceo190K {
 					SetValue("title", entities.j(index).N);
 					SetValue("kind", entities.j(index).O);
 					SetValue("contenttype", dfx);
-					IOj headers = null, cookies = null;
+					OrderedNameMap headers = null, cookies = null;
 					if (bulkMode) {
 						headers = contentStream.F();
 						cookies = contentStream.k();
@@ -349,11 +349,11 @@ namespace ceo190K {
 			}
 			if (dfx.Equals("XML")) {
 				XmlItemReader reader = new XmlItemReader(dfv);
-				IOj paths = new IOj();
+				OrderedNameMap paths = new OrderedNameMap();
 				paths.j("/feed/title", "name");
 				reader.P(paths, "/feed", false);
 				reader.m(url);
-				INb<OperationItem> rows = reader.Y();
+				SimpleList<OperationItem> rows = reader.Y();
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
 				currentEntity.G = rows.f() == 0 ? ItW.V(J,

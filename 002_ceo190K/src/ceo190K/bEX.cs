@@ -5,9 +5,9 @@ namespace ceo190K
 		/// <summary>
 		/// Static, so one table shared by every instance.
 		/// </summary>
-		private static INq<string, INq<string, string>> sectionsByName;
+		private static TypedHashtable<string, TypedHashtable<string, string>> sectionsByName;
 
-		private INq<string, string> entries = new INq<string, string>();
+		private TypedHashtable<string, string> entries = new TypedHashtable<string, string>();
 
 		/// <summary>
 		/// Private so instances can only be created inside this type.

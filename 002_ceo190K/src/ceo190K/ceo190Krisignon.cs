@@ -22,7 +22,7 @@ namespace ceo190K {
       // no leading separator. The logout and other calls in the same context read them back from
       // "cookies".
       TextBuilder cookies = new TextBuilder();
-      IOj cookieStore = T.k();
+      OrderedNameMap cookieStore = T.k();
 
       for (IOF keys = cookieStore.N(); keys.nM(); ) {
         String key = (String) keys.nd();
@@ -68,10 +68,10 @@ namespace ceo190K {
 
 namespace ceo190K {
   internal class Vzd : IP {
-    private INq<string, string> valueMap = null;
+    private TypedHashtable<string, string> valueMap = null;
 
     protected internal Vzd() {
-      valueMap = new INq<string, string>();
+      valueMap = new TypedHashtable<string, string>();
     }
 
     public string v(string name, string value) {
@@ -100,7 +100,7 @@ namespace ceo190K {
 }
 namespace ceo190K {
   internal class EdmAnnotation {
-    public INq<String, String> x = new INq<String, String>();
+    public TypedHashtable<String, String> x = new TypedHashtable<String, String>();
     public ODataList<String> K = null;
   }
 }
@@ -143,8 +143,8 @@ namespace ceo190K {
     public ODataList<EdmAnnotation> l = null;
     public ODataList<String> h = new ODataList<String>();
     public ODataList<EdmProperty> K = new ODataList<EdmProperty>();
-    public INq<String, EdmProperty> E = new INq<String, EdmProperty>();
-    public INq<string, string> dfs = new INq<string, string>();
+    public TypedHashtable<String, EdmProperty> E = new TypedHashtable<String, EdmProperty>();
+    public TypedHashtable<string, string> dfs = new TypedHashtable<string, string>();
     public ODataList<EdmNavigationProperty> U = new ODataList<EdmNavigationProperty>();
   }
 }
@@ -155,7 +155,7 @@ namespace ceo190K {
     public EdmEntityType b = null;
     public string K = "";
     public bool Q = false;
-    public INq<string, string> d = new INq<string, string>();
+    public TypedHashtable<string, string> d = new TypedHashtable<string, string>();
 
     public int Compare(Object first, Object second) {
       // Sorts case-insensitively by K using ordinal rules, independent of culture. The comparers

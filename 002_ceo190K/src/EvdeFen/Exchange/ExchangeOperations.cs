@@ -355,11 +355,11 @@ namespace ceo190K
 		}
 
 		//Gets a list of current attendees using the API's Get method
-		private INb<ctAttendee> GetAttendees()
+		private SimpleList<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
 			string attendeeType = ItW.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
-			INb<ctAttendee> l = new INb<ctAttendee>();
+			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             OperationItem oHelper = _oRequest.qJ();
             GetItemOperation op = new GetItemOperation();
@@ -371,7 +371,7 @@ namespace ceo190K
 			// one row with its name and email address.
 			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
 			p.m(response);
-			INb<OperationItem> rows = p.Y();
+			SimpleList<OperationItem> rows = p.Y();
 
 			// Loop through them and stuff them into our new List
 			foreach (OperationItem t in rows)
@@ -382,7 +382,7 @@ namespace ceo190K
 			return l;
 		} 
 
-		private INb<ctAttendee> _aAttendees = new INb<ctAttendee>();
+		private SimpleList<ctAttendee> _aAttendees = new SimpleList<ctAttendee>();
 
 		//This will just be a class for holding attendee data while we're in the middle of the operation. Strictly internal use.
 		private sealed class ctAttendee

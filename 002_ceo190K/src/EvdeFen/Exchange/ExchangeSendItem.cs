@@ -21,7 +21,7 @@ namespace ceo190K {
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
-      IOj responseSchema = new IOj();
+      OrderedNameMap responseSchema = new OrderedNameMap();
       H();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
@@ -106,7 +106,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<OperationItem> dr = log.Y();
+          SimpleList<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
           ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));

@@ -17,7 +17,7 @@ namespace ceo190K {
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
-      IOj responseSchema = new IOj();
+      OrderedNameMap responseSchema = new OrderedNameMap();
 
       H();
       if (AL.x()) {
@@ -63,7 +63,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
-          INb<OperationItem> dr = log.Y();
+          SimpleList<OperationItem> dr = log.Y();
           throw new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
@@ -72,7 +72,7 @@ namespace ceo190K {
         // ChangeKey attributes become the output columns.
         foreach (string folderType in FindFolderOperation.b) {
           string folders = string.Format(GRID_BASE, folderType);
-          responseSchema = new IOj();
+          responseSchema = new OrderedNameMap();
           responseSchema.j(folders + "@Id", "FolderId");
           responseSchema.j(folders + "@ChangeKey", "ChangeKey");
           log.P(responseSchema, folders, false);
@@ -91,7 +91,7 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<OperationItem> dr = log.Y();
+          SimpleList<OperationItem> dr = log.Y();
           ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
         throw new WrappedOperationException(ex1);

@@ -883,14 +883,14 @@ namespace ceo190K
 			this.schemaDefinition = schemaDefinition;
 		}
 
-		public INb<string> Uz()
+		public SimpleList<string> Uz()
 		{
 			// With no definition, listing yields an empty collection and lookup yields null.
 			if (this.schemaDefinition == null)
 			{
-				return new INb<string>();
+				return new SimpleList<string>();
 			}
-			return (INb<string>)this.schemaDefinition.ListSchemas();
+			return (SimpleList<string>)this.schemaDefinition.ListSchemas();
 		}
 
 		public string Ua(string schemaName)

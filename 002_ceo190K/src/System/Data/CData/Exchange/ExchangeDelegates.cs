@@ -22,7 +22,7 @@ namespace System.Data.CData.Exchange {
 namespace ceo190K {
 	/// <summary>The schema definitions a data connection reads: Uz lists the names, Ua gives one.</summary>
 	internal interface Ld {
-		INb<string> Uz();
+		SimpleList<string> Uz();
 		string Ua(string schemaName);
 	}
 

@@ -34,7 +34,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private string m_Resp;
 		private string m_Request;
 
-		private IOH m_Hashtable = new IOH();
+		private ObjectList m_Hashtable = new ObjectList();
 
 		private int SignatureMethod = HMAC_SHA1;
 
@@ -104,7 +104,7 @@ namespace System.Data.CData.OAuthUtilities {
 		}
 
 		//Parameters
-		public IOH GetParams() {
+		public ObjectList GetParams() {
 			return m_Hashtable;
 		}
 		public int GetParamCount() {
@@ -326,7 +326,7 @@ namespace System.Data.CData.OAuthUtilities {
 		}
 
 		//sort key=value pairs by key, then by value
-		private void SortParams(IOH list)
+		private void SortParams(ObjectList list)
 		{
 			int count = list.u();
 			for (int i = 0; i < count; i++)
@@ -378,7 +378,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 		}
 
-		private void ParseKeyValue(string text, string separator, IOH list)
+		private void ParseKeyValue(string text, string separator, ObjectList list)
 		{
 			string[] kvpairs = AL.mA(text, separator);
 			if (kvpairs != null)
@@ -452,7 +452,7 @@ namespace System.Data.CData.OAuthUtilities {
 			sb.lq('&');
 
 			//Create a temporary list to encode
-			IOH alEncode = new IOH();
+			ObjectList alEncode = new ObjectList();
 
 			for (i=0; i<m_Hashtable.u(); i++)
 			{
@@ -474,10 +474,10 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 					
 			if( Path.Length > 0) {
-				IOH form_hashtable = new IOH();
+				ObjectList form_hashtable = new ObjectList();
 
 				ParseKeyValue(Path, "&", form_hashtable);
-				IOH tempFormtable = new IOH();
+				ObjectList tempFormtable = new ObjectList();
 
 				for (i=0; i<form_hashtable.u(); i++)
 				{
@@ -693,10 +693,10 @@ namespace System.Data.CData.OAuthUtilities {
 			//Plain old form encoded
 			}else{
 				strResp = AL.fQ(strResp);
-				IOH HT = new IOH();
+				ObjectList HT = new ObjectList();
 				ParseKeyValue(strResp, "&", HT);
 
-				IOH TokenKVPairs = new IOH();
+				ObjectList TokenKVPairs = new ObjectList();
 				for (index=0; index<HT.u(); index++)
 				{
 					TokenKVPairs.Clear();
@@ -777,9 +777,9 @@ namespace System.Data.CData.OAuthUtilities {
 			bool UseHash, 
 			bool UsingBasicAuth,
 			bool SendClientCredentials,
-			IOj Headers, 
-			IOj OtherParams, 
-			IOj ExtraParams) {
+			OrderedNameMap Headers, 
+			OrderedNameMap OtherParams, 
+			OrderedNameMap ExtraParams) {
 
 			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
@@ -1009,7 +1009,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 		}
 
-		public string GetAuthorizationURL(string authorizationURL, IOj extraParams) {
+		public string GetAuthorizationURL(string authorizationURL, OrderedNameMap extraParams) {
 
 			if (AL.fM(authorizationURL)) {
 				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
@@ -1083,7 +1083,7 @@ namespace System.Data.CData.OAuthUtilities {
 			return authURL.ToString();
 		}
 
-		public void ROPCToken(string TokenURL, string UN, string PW, string scope, IOj extraParams, bool UsingBasicAuth) {
+		public void ROPCToken(string TokenURL, string UN, string PW, string scope, OrderedNameMap extraParams, bool UsingBasicAuth) {
 
 			// Clears any user and password in the config before the request is built from it.
 			m_Config.yh("password", (string)null);
