@@ -27,14 +27,14 @@ namespace ceo190K {
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
 		public Cursor C() { return new Cursor(ToArray()); }
 
-		internal sealed class Cursor : ItE<T>, IDisposable {
+		internal sealed class Cursor : ICursor<T>, IDisposable {
 			private readonly T[] items;
 			private int index = -1;
 
 			public Cursor(T[] items) { this.items = items; }
 			public bool MoveNext() { return ++index < items.Length; }
 			public T get_Current() { return items[index]; }
-			T ItE<T>.Current { get { return items[index]; } }
+			T ICursor<T>.Current { get { return items[index]; } }
 			public void Dispose() { }
 		}
 	}
@@ -74,7 +74,7 @@ namespace ceo190K {
 		/// <summary>The count of entries.</summary>
 		public int m() { return Count; }
 		/// <summary>A cursor over the keys.</summary>
-		public IOF I() { return new IOF(Keys); }
+		public KeyCursor I() { return new KeyCursor(Keys); }
 		public TValue tk(TKey key, TValue value) {
 			object previous = base[key];
 			base[key] = value;
@@ -118,8 +118,8 @@ namespace ceo190K {
 			return entries.Count;
 		}
 		/// <summary>A cursor over the keys.</summary>
-		public IOF N() {
-			return new IOF(Keys());
+		public KeyCursor N() {
+			return new KeyCursor(Keys());
 		}
 		public string[] Keys() {
 			string[] keys = new string[entries.Count];

@@ -68,16 +68,16 @@ namespace ceo190K {
 	}
 
 	/// <summary>A cursor: MoveNext, then Current.</summary>
-	internal interface ItE<T> : IDisposable {
+	internal interface ICursor<T> : IDisposable {
 		bool MoveNext();
 		T Current { get; }
 	}
 
 	/// <summary>A cursor over a map's keys: nM moves on, nd gives the key.</summary>
-	internal sealed class IOF {
+	internal sealed class KeyCursor {
 		private readonly IEnumerator keys;
 
-		public IOF(ICollection keys) {
+		public KeyCursor(ICollection keys) {
 			this.keys = new ArrayList(keys).GetEnumerator();
 		}
 		public bool nM() { return keys.MoveNext(); }

@@ -153,7 +153,7 @@ namespace ceo190K
 			}
 			else
 			{
-				using (ItE<INE> itE = this.FF().C())
+				using (ICursor<INE> itE = this.FF().C())
 				{
 					while (itE.MoveNext())
 					{
@@ -178,7 +178,7 @@ namespace ceo190K
 			}
 			else
 			{
-				using (ItE<object> itE = values.C())
+				using (ICursor<object> itE = values.C())
 				{
 					while (itE.MoveNext())
 					{
@@ -207,7 +207,7 @@ namespace ceo190K
 			else
 			{
 				int num = 0;
-				using (ItE<Idr> itE = this.C())
+				using (ICursor<Idr> itE = this.C())
 				{
 					while (itE.MoveNext())
 					{
@@ -228,7 +228,7 @@ namespace ceo190K
 
 		public bool Fb()
 		{
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -287,7 +287,7 @@ namespace ceo190K
 			// become {4, 1, 1}.
 			this.weights = this.PadWithOnes(this.weights);
 			this.nullWeights = this.PadWithOnes(this.nullWeights);
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -301,7 +301,7 @@ namespace ceo190K
 		{
 			// The copy keeps the size rule and weight arrays but has no owner.
 			INm inm = INP.Y(this.ignoreSize, this.name, null, this.weights, this.nullWeights);
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -322,7 +322,7 @@ namespace ceo190K
 		{
 			// Unlike Fn, this copy never ignores size and is built from each element's Fl result.
 			INm inm = INP.Y(false, this.name, null, this.weights, this.nullWeights);
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -343,7 +343,7 @@ namespace ceo190K
 
 		public bool Fc()
 		{
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -417,7 +417,7 @@ namespace ceo190K
 		public SimpleList<INE> FF()
 		{
 			SimpleList<INE> inb = new SimpleList<INE>();
-			using (ItE<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.C())
 			{
 				while (itE.MoveNext())
 				{
@@ -483,7 +483,7 @@ namespace ceo190K
 		public Idj[] FJ()
 		{
 			SimpleList<Idj> inb = new SimpleList<Idj>();
-			using (ItE<INE> itE = this.FF().C())
+			using (ICursor<INE> itE = this.FF().C())
 			{
 				while (itE.MoveNext())
 				{
@@ -632,7 +632,7 @@ namespace ceo190K
 				{
 					result.Clear();
 				}
-				using (ItE<Idr> itE = this.C())
+				using (ICursor<Idr> itE = this.C())
 				{
 					while (itE.MoveNext())
 					{

@@ -400,7 +400,7 @@ namespace ceo190K {
       if (theTable != null && theTable.f() > 0) {
         bool theResult = false;
 
-        using (ItE<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
+        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
           while (current.MoveNext()) {
             if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
@@ -720,7 +720,7 @@ namespace ceo190K {
             }
 
             if (columnValues.f() > 0) {
-              using (ItE<string> current = columnValues.C()) {
+              using (ICursor<string> current = columnValues.C()) {
                 while (current.MoveNext()) {
                   string theValue = current.Current;
 

@@ -33,7 +33,7 @@ namespace ceo190K {
 		}
 		public static void u(OperationContext context, OrderedNameMap cookies) {
 			string allCookies = "";
-			IOF names = cookies.N();
+			KeyCursor names = cookies.N();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();
@@ -56,7 +56,7 @@ namespace ceo190K {
 			context.Ul("allcookies", allCookies);
 		}
 		public static void x(OperationContext context, OrderedNameMap headers) {
-			IOF names = headers.N();
+			KeyCursor names = headers.N();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();

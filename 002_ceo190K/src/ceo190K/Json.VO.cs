@@ -382,7 +382,7 @@ namespace ceo190K {
 							ordinals.j(aly.H(i), i); // All values will be mapped by ordinal
 						}
 						if (I && amf.o().o() > aly.V()) {
-							IOF keys = amc.N();
+							KeyCursor keys = amc.N();
 							while (keys.nM()) {
 								string key = (string) keys.nd();
 								string column = (B) ? ((string)amc.p(key)).ToLower() : ((string)amc.p(key));

@@ -246,7 +246,7 @@ namespace ceo190K {
                 }
             }
 
-            ItE<ODataColumn> columnEnumerator = columns.C();
+            ICursor<ODataColumn> columnEnumerator = columns.C();
             try {
                 while (columnEnumerator.MoveNext()) {
                     WriteColumn(columnEnumerator.Current);
@@ -288,7 +288,7 @@ namespace ceo190K {
                             AddParentKeyColumns(metadata, link.K, target, viewName, columns, link.b);
                         }
 
-                        ItE<ODataColumn> columnEnumerator = columns.C();
+                        ICursor<ODataColumn> columnEnumerator = columns.C();
                         try {
                             while (columnEnumerator.MoveNext()) {
                                 WriteColumn(columnEnumerator.Current);
@@ -341,7 +341,7 @@ namespace ceo190K {
         }
 
         private void CopyExtraProperties(ODataColumn column, TypedHashtable<string, string> properties) {
-            IOF keys = properties.I();
+            KeyCursor keys = properties.I();
             while (keys.nM()) {
                 if (column.dgm == null) {
                     column.dgm = new TypedHashtable<string, string>();

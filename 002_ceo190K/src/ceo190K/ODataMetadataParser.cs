@@ -167,7 +167,7 @@ namespace ceo190K {
             }
             foreach (EdmSchema schema in metadata.U) {
                 schema.O.Sort(new EdmEntitySet());
-                IOF keys = schema.B.I();
+                KeyCursor keys = schema.B.I();
                 while (keys.nM()) {
                     EdmEntityType entityType = schema.B.E((string)keys.nd());
                     foreach (EdmProperty column in entityType.K) {

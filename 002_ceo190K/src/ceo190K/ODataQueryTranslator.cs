@@ -1224,7 +1224,7 @@ namespace ceo190K
                                 leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
                             }
 
-                            ItE<string> values = rightOperand.l.C();
+                            ICursor<string> values = rightOperand.l.C();
                             try
                             {
                                 while (values.MoveNext())
@@ -2701,7 +2701,7 @@ namespace ceo190K
 
                     int keyIndex = 0;
                     keyPath.lq(resourcePath).lq("(");
-                    IOF iterator = this.KeyValues.I();
+                    KeyCursor iterator = this.KeyValues.I();
                     bool first = true;
                     while (iterator.nM())
                     {

@@ -379,7 +379,7 @@ namespace ceo190K {
             SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
             string path;
             string name;
-            ItE<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.C();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;
@@ -409,7 +409,7 @@ namespace ceo190K {
         private void AddXmlCollectionPaths(SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
             SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
             string path, name;
-            ItE<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.C();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;
@@ -580,7 +580,7 @@ namespace ceo190K {
                 map.j("/json/[@odata.count]", "odata:count");
                 // Outside navigation mode, collection mappings are merged into the main map, since
                 // jsonReader takes only one map.
-                IOF iterator = collectionMap.N();
+                KeyCursor iterator = collectionMap.N();
                 while (iterator.nM()) {
                     string path = (string)iterator.nd();
                     map.j(path, collectionMap.p(path));
@@ -733,7 +733,7 @@ namespace ceo190K {
                     }
                     values.Add(fullUrl);
                 }
-                IOF iterator = headers.N();
+                KeyCursor iterator = headers.N();
                 while (iterator.nM()) {
                     // Header rows start at index 1. The cookie row takes the index after the last
                     // header.
@@ -745,7 +745,7 @@ namespace ceo190K {
             }
             if (cookies != null) {
                 TextBuilder builder = new TextBuilder();
-                IOF iterator = cookies.N();
+                KeyCursor iterator = cookies.N();
                 while (iterator.nM()) {
                     string name = (string)iterator.nd();
                     // Cookies are joined as "name=value" pairs separated by "; ".

@@ -274,7 +274,7 @@ namespace ceo190K {
 				for (int index = 0; index < entities.V(); index++) {
 					// Attributes copied from the service document go out first, so the fixed
 					// columns below overwrite any with the same name.
-					IOF attributeNames = entities.j(index).p.N();
+					KeyCursor attributeNames = entities.j(index).p.N();
 					while (attributeNames.nM()) {
 						string key = (string)attributeNames.nd();
 						string value = (string)entities.j(index).p.p(key);
@@ -295,7 +295,7 @@ namespace ceo190K {
 					// after the last header, e.g. three headers put cookies at 4.
 					int position = 0;
 					if (headers != null) {
-						IOF headerNames = headers.N();
+						KeyCursor headerNames = headers.N();
 						while (headerNames.nM()) {
 							position++;
 							string headerName = (string)headerNames.nd();
@@ -306,7 +306,7 @@ namespace ceo190K {
 
 					if (cookies != null) {
 						TextBuilder cookieText = new TextBuilder();
-						IOF cookieNames = cookies.N();
+						KeyCursor cookieNames = cookies.N();
 						while (cookieNames.nM()) {
 							string cookieName = (string)cookieNames.nd();
 							// Cookies are joined as "a=1; b=2", with no separator before the

@@ -24,7 +24,7 @@ namespace ceo190K {
       TextBuilder cookies = new TextBuilder();
       OrderedNameMap cookieStore = T.k();
 
-      for (IOF keys = cookieStore.N(); keys.nM(); ) {
+      for (KeyCursor keys = cookieStore.N(); keys.nM(); ) {
         String key = (String) keys.nd();
         cookies.lq(((cookies.T() > 0) ? "\r\n" : "")).lq(key + "=" + cookieStore.p(key));
       }

@@ -795,7 +795,7 @@ namespace System.Data.CData.OAuthUtilities {
 				HttpConfigObj.xi(FormContentType);
 			}
 			if (Headers != null) {
-				IOF HeaderKeys = Headers.N();
+				KeyCursor HeaderKeys = Headers.N();
 				while (HeaderKeys.nM()) {
 					string Key = HeaderKeys.nd().ToString();
 					HttpConfigObj.A(Key, Headers.p(Key).ToString());
@@ -916,7 +916,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 
-				IOF dec = ExtraParams.N();
+				KeyCursor dec = ExtraParams.N();
 				while( dec.nM() ) {
 					string key = (string)dec.nd();
 					if(!alSkipList.Contains(key)) {
@@ -1022,7 +1022,7 @@ namespace System.Data.CData.OAuthUtilities {
 			//oAuth 1.0 and 2.0
 			if (extraParams.o() > 0)
 			{
-				IOF AKeys = extraParams.N();
+				KeyCursor AKeys = extraParams.N();
 				while(AKeys.nM()) {
 					object Key = AKeys.nd();
 					string Value = (string)extraParams.p(Key);
@@ -1109,7 +1109,7 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			IOF Iter = extraParams.N();
+			KeyCursor Iter = extraParams.N();
 			while(Iter.nM()) {
 				String Key = (String)Iter.nd();
 				sb.lq("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
