@@ -187,7 +187,7 @@ namespace ceo190K {
 				return null;
 			}
 			foreach (QueryParameter p in parameters) {
-				if (ItW.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
+				if (StringHelpers.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
 					return p;
 				}
 			}

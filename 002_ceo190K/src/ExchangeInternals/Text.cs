@@ -36,7 +36,7 @@ namespace ceo190K {
 	/// <summary>
 	/// Substring and comparison helpers with Java-style end indexes: V(s, begin, end).
 	/// </summary>
-	internal static class ItW {
+	internal static class StringHelpers {
 		public static string V(string value, int begin) {
 			return value.Substring(begin);
 		}

@@ -390,7 +390,7 @@ namespace ceo190K {
             /// The path must have at least two segments, or the index below is out of range.
             /// </summary>
             private string GetParentSegment() {
-                string[] segments = ItW.m(fullPath, "/");
+                string[] segments = StringHelpers.m(fullPath, "/");
                 string parent = segments[segments.Length - 2];
                 
                 return parent;
@@ -404,9 +404,9 @@ namespace ceo190K {
             public SimpleList<string> o(string path) {
                 var common = new SimpleList<string>();
                 path = AL.Oy(path, "\\", "/");
-                path = ItW.V(path, path.IndexOf("/") + 1);
-                var ownSegments = ItW.m(fullPath, "/");
-                var otherSegments = ItW.m(path, "/");
+                path = StringHelpers.V(path, path.IndexOf("/") + 1);
+                var ownSegments = StringHelpers.m(fullPath, "/");
+                var otherSegments = StringHelpers.m(path, "/");
                 string[] ownArray = ownSegments;
                 foreach (var own in ownArray) {
                     string[] otherArray = otherSegments;

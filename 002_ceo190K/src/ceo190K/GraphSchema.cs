@@ -30,7 +30,7 @@ namespace ceo190K {
         output.Ul("other:ExpansionUrl", expansionUrl);
       }
 
-      if (ItW.I(tableName, "EventInstances")) {
+      if (StringHelpers.I(tableName, "EventInstances")) {
         output.Ul("other:requiredReferenceId", "true");
       }
 

@@ -61,7 +61,7 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.T((ILt)new ItH(ItW.V(value, "file:///".Length))));
+									client.Q(name, AL.T((ILt)new ItH(StringHelpers.V(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");
@@ -100,7 +100,7 @@ namespace ceo190K {
 				if (!check) {
 					check = !AL.fM(contentType);
 					if (!check) {
-						contentType = GuessContentType(ItW.V(postData, 7));
+						contentType = GuessContentType(StringHelpers.V(postData, 7));
 					}
 
 					body.lq(postData);

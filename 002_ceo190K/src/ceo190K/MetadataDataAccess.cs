@@ -540,7 +540,7 @@ namespace ceo190K {
 																		string name = AL.Md(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
-																		condition = ItW.I(name, "RTK") || ItW.I(name, "OAuthClientId") || ItW.I(name, "OAuthClientSecret");
+																		condition = StringHelpers.I(name, "RTK") || StringHelpers.I(name, "OAuthClientId") || StringHelpers.I(name, "OAuthClientSecret");
 																		if (condition)
 																		{
 																			continue;
@@ -2136,7 +2136,7 @@ namespace ceo190K {
 				if (condition)
 				{
 					bool matched = false;
-					condition = ItW.I(op, "LIKE");
+					condition = StringHelpers.I(op, "LIKE");
 					if (condition)
 					{
 						matched = Am.H(cell, AL.MJ(value));
@@ -2146,7 +2146,7 @@ namespace ceo190K {
 						condition = op.Equals("=");
 						if (condition)
 						{
-							matched = ItW.I(cell, value);
+							matched = StringHelpers.I(cell, value);
 						}
 					}
 					condition = matched;
@@ -2701,7 +2701,7 @@ namespace ceo190K {
 				while (enumerator.MoveNext())
 				{
 					EvdeFen.Sql.SqlColumn column = enumerator.Current;
-					condition = !ItW.I(name, column.GetAlias()) && !ItW.I(name, column.GetColumnName());
+					condition = !StringHelpers.I(name, column.GetAlias()) && !StringHelpers.I(name, column.GetColumnName());
 					if (condition)
 					{
 						continue;
@@ -2716,7 +2716,7 @@ namespace ceo190K {
 				enumerator.Dispose();
 			}
 			string value = EvaluateCriteria(statement, columnName, parameters, matchPattern);
-			condition = value == null && !ItW.I(columnName, alias);
+			condition = value == null && !StringHelpers.I(columnName, alias);
 			string result;
 			if (condition)
 			{

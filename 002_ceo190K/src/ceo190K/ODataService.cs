@@ -224,7 +224,7 @@ namespace ceo190K {
                         if(isResource) {
                             parser.Y(parser.I(),parser.dfx);
                             parser.gM();
-                            serviceUrl = ItW.V(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
+                            serviceUrl = StringHelpers.V(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
                             try{
                                 parser.J = serviceUrl;
                                 if(!parser.J.EndsWith("/")) {
@@ -494,7 +494,7 @@ namespace ceo190K {
                             }
                         }
                         if(part.IndexOf("\r\n\r\n") > -1) {
-                            contents.Add(ItW.V(part,part.IndexOf("\r\n\r\n") + 2));
+                            contents.Add(StringHelpers.V(part,part.IndexOf("\r\n\r\n") + 2));
                         }
                     }
 
@@ -675,7 +675,7 @@ namespace ceo190K {
                         if(!AL.fM(dfv.nU("expand"))) {
                             expand = dfv.nU("expand");
                             if(expand.StartsWith("Inline")) {
-                                expand = ItW.V(expand,6,expand.Length);
+                                expand = StringHelpers.V(expand,6,expand.Length);
                                 expand = AL.Oy(expand,",Inline","");
                             }
                         }
@@ -737,7 +737,7 @@ namespace ceo190K {
                         if(!AL.fM(dfv.nU("customqueryoptions"))) {
                             string options = dfv.nU("customqueryoptions");
                             if(options.StartsWith("&")) {
-                                options = ItW.V(options,1,options.Length - 1);
+                                options = StringHelpers.V(options,1,options.Length - 1);
                             }
                             query = query + options;
                         }
@@ -751,7 +751,7 @@ namespace ceo190K {
                         }
 
                         if(query.EndsWith("&")) {
-                            query = ItW.V(query,0,query.Length - 1);
+                            query = StringHelpers.V(query,0,query.Length - 1);
                         }
 
                         result = query;
@@ -761,7 +761,7 @@ namespace ceo190K {
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
                     if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
-                        url = ItW.V(url,0,url.IndexOf("/_api/") + 6);
+                        url = StringHelpers.V(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
                         HttpExchange contextRequest = new HttpExchange(request);
@@ -792,7 +792,7 @@ namespace ceo190K {
                                 bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
                                 string authorization = gEF.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
-                                    authorization = "b" + ItW.V(authorization,1);
+                                    authorization = "b" + StringHelpers.V(authorization,1);
                                 }
                                 request.A("Authorization",authorization);
                             }
@@ -910,7 +910,7 @@ namespace ceo190K {
                                     string lastType = typeParts [ depth - 1 ];
                                     property.f = nameParts [ depth - 1 ];
                                     if(lastType.IndexOf("Edm.") > -1) {
-                                        property.h = ItW.V(lastType,lastType.IndexOf("Edm."));
+                                        property.h = StringHelpers.V(lastType,lastType.IndexOf("Edm."));
                                     }else{
                                         property.h = lastType;
                                     }
@@ -921,7 +921,7 @@ namespace ceo190K {
                                     property.k = dfv.Un("propertyvalue",index);
                                 }
                                 property.f = name;
-                                property.h = ItW.V(type,0,type.IndexOf(".Edm."));
+                                property.h = StringHelpers.V(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
                                 u.tk(property.f,property);
                             }else{
@@ -978,9 +978,9 @@ namespace ceo190K {
                 public void yf(string version) {
                     if(!AL.fM(version)) {
                         if(version.IndexOf(';') > 0) {
-                            version = ItW.V(version,0,version.IndexOf(';'));
+                            version = StringHelpers.V(version,0,version.IndexOf(';'));
                         }
-                        if(ItW.I(version,"auto")) {
+                        if(StringHelpers.I(version,"auto")) {
                             dga = -1d;
                         }else{
                             dga = AL.P(version,3,CultureInfo.GetCultureInfo("en-US"));

@@ -229,8 +229,8 @@ namespace ceo190K {
       parser = e;
       parser.S(this);
       if (!AL.fM(f)) {
-        requiredHeader = ItW.V(f, 0, f.IndexOf(':'));
-        requiredValue = ItW.V(f, f.IndexOf(':') + 1).Trim();
+        requiredHeader = StringHelpers.V(f, 0, f.IndexOf(':'));
+        requiredValue = StringHelpers.V(f, f.IndexOf(':') + 1).Trim();
         headerMatched = false;
       }
     }
@@ -271,25 +271,25 @@ namespace ceo190K {
     }
 
     public void M(string name, string value) {
-      if (ItW.I(name, "Content-Type")) {
+      if (StringHelpers.I(name, "Content-Type")) {
         value = value.ToLower();
         // The check is "> 0", not ">= 0", so a value that begins with "charset=" is ignored.
         // Example: "application/json; charset=utf-8 ;x" gives "utf-8".
         if (value.IndexOf("charset=") > 0) {
-          charset = ItW.V(value, value.IndexOf("charset=") + 8);
+          charset = StringHelpers.V(value, value.IndexOf("charset=") + 8);
           // The cut at a space happens before the cut at ';', and a separator at index 0 is not
           // cut. So the charset value must not start with a space or ';'.
           if (charset.IndexOf(' ') > 0) {
-            charset = ItW.V(charset, 0, charset.IndexOf(' '));
+            charset = StringHelpers.V(charset, 0, charset.IndexOf(' '));
           }
           if (charset.IndexOf(';') > 0) {
-            charset = ItW.V(charset, 0, charset.IndexOf(';'));
+            charset = StringHelpers.V(charset, 0, charset.IndexOf(';'));
           }
         }
         reader.at(charset);
         reader.ai(value);
       }
-      else if (ItW.I(name, "OData-Version") || ItW.I(name, "DataServiceVersion")) {
+      else if (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion")) {
         try {
           reader.aU(value);
         }
