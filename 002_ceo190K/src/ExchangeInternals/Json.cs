@@ -4,7 +4,7 @@ using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
-	/// A node of the JSON document the path writer Vt builds: a name, a value and a kind (w a string,
+	/// A node of the JSON document the path writer JsonPathWriter builds: a name, a value and a kind (w a string,
 	/// F a literal written as given, akk an object, Q an array), with its child nodes in order. K
 	/// writes the node: objects as {"name": value, ...}, arrays as [value, ...] (the names of an
 	/// array's entries are left out), strings quoted and escaped, literals as they are.

@@ -276,7 +276,7 @@ namespace ceo190K {
 		public string x;
 		public string l;
 		public bool F;
-		public AI A;
+		public ServiceDateTime A;
 		public long bgj;
 	}
 
@@ -287,7 +287,7 @@ namespace ceo190K {
 
 		/// <summary>Keeps a query that starts running.</summary>
 		public static OI Y(string connectionId, string sql) {
-			OI stats = new OI { x = connectionId, l = sql, F = true, A = new AI() };
+			OI stats = new OI { x = connectionId, l = sql, F = true, A = new ServiceDateTime() };
 			lock (queries) {
 				stats.P = (++lastId).ToString(CultureInfo.InvariantCulture);
 				queries.Add(stats);
@@ -319,8 +319,8 @@ namespace ceo190K {
 		public string L() { return null; }
 		public string Y() { return null; }
 		public string u() { return null; }
-		public AI B() { return null; }
-		public AI H() { return null; }
+		public ServiceDateTime B() { return null; }
+		public ServiceDateTime H() { return null; }
 		public long T() { return 0; }
 		public string x() { return null; }
 		public string E() { return null; }

@@ -6,24 +6,24 @@ namespace ceo190K {
 	/// A date and time read from text (j, p), moved by whole days (N), written in the ISO form the
 	/// services take (ToString) or in a given format (yj).
 	/// </summary>
-	internal class AI {
+	internal class ServiceDateTime {
 		private DateTimeOffset value;
 
-		public AI() : this(DateTimeOffset.Now) { }
-		private AI(DateTimeOffset value) { this.value = value; }
+		public ServiceDateTime() : this(DateTimeOffset.Now) { }
+		private ServiceDateTime(DateTimeOffset value) { this.value = value; }
 
-		public static AI j(string text) {
-			return new AI(DateTimeOffset.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal));
+		public static ServiceDateTime j(string text) {
+			return new ServiceDateTime(DateTimeOffset.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal));
 		}
 		/// <summary>Reads a date; with local set a value without offset is taken as local time, else as UTC.</summary>
-		public static AI p(string text, bool local, bool lenient) {
+		public static ServiceDateTime p(string text, bool local, bool lenient) {
 			DateTimeStyles styles = local ? DateTimeStyles.AssumeLocal : DateTimeStyles.AssumeUniversal;
 			DateTimeOffset parsed;
 			if (DateTimeOffset.TryParse(text, CultureInfo.InvariantCulture, styles, out parsed)) {
-				return new AI(parsed);
+				return new ServiceDateTime(parsed);
 			}
 			if (lenient && DateTimeOffset.TryParse(text, CultureInfo.CurrentCulture, styles, out parsed)) {
-				return new AI(parsed);
+				return new ServiceDateTime(parsed);
 			}
 			throw new FormatException("Invalid date value [" + text + "].");
 		}

@@ -97,7 +97,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Writes values as OData URL literals, by EDM type and protocol version.</summary>
-	internal static class gEd {
+	internal static class ODataLiterals {
 		public static string H(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue) {
 			return T(type, value, odataVersion, paramPrefix, useUTC, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat, encodeValue, false);
 		}

@@ -119,7 +119,7 @@ namespace ceo190K {
 			}
 			foreach (string[] key in keys) {
 				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
-				string literal = gEd.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
+				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
 				builder.lq(builder.T() == 0 ? href + "(" : ",");
 				builder.lq(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
 			}

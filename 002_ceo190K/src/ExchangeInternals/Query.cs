@@ -4,7 +4,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>The base of the part's translators from a parsed statement to a service request.</summary>
-	internal abstract class md {
+	internal abstract class StatementTranslatorBase {
 	}
 
 	/// <summary>A text slot filled by a helper: Ut reads it.</summary>

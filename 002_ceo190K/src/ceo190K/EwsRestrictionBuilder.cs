@@ -3,7 +3,7 @@ namespace ceo190K
 	using EvdeFen.Sql;
 	using System;
 
-	internal class EwsRestrictionBuilder : md
+	internal class EwsRestrictionBuilder : StatementTranslatorBase
 	{
 		private StatementType statementType;
 
@@ -830,11 +830,11 @@ namespace ceo190K
 		{
 			if (dataType.Equals("edm.datetime"))
 			{
-				value = AI.p(value, false, true).yj("yyyy-MM-dd'T'HH:mm:ssZ");
+				value = ServiceDateTime.p(value, false, true).yj("yyyy-MM-dd'T'HH:mm:ssZ");
 			}
 			else if (dataType.Equals("edm.time"))
 			{
-				value = AI.p(value, false, true).yj("");
+				value = ServiceDateTime.p(value, false, true).yj("");
 			}
 			return value;
 		}

@@ -184,23 +184,23 @@ namespace ceo190K  {
 			
 			// CalendarView requires both dates; derive a missing one from the other
 			try {
-				AI endDate;
-				AI startDate;
+				ServiceDateTime endDate;
+				ServiceDateTime startDate;
 				// With no start date the range runs from one unit before the end date up to the
 				// end date; with no end date it runs one unit past the start.
 				if (AL.fM(startValue)) {
-					endDate = AI.j(endValue);
-					startDate = AI.j(endValue);
+					endDate = ServiceDateTime.j(endValue);
+					startDate = ServiceDateTime.j(endValue);
 					startDate.N(-1);
 				}
 				else if (AL.fM(endValue)) {
-					startDate = AI.j(startValue);
-					endDate = AI.j(startValue);
+					startDate = ServiceDateTime.j(startValue);
+					endDate = ServiceDateTime.j(startValue);
 					endDate.N(1);
 				}
 				else {
-					startDate = AI.j(startValue);
-					endDate = AI.j(endValue);
+					startDate = ServiceDateTime.j(startValue);
+					endDate = ServiceDateTime.j(endValue);
 				}
 
 				endValue = endDate.ToString();

@@ -139,9 +139,9 @@ namespace ceo190K {
       TextBuilder mirorelEntity = new TextBuilder();
       if (AL.tS(tableName, "EventInstances")) {
         mirorelEntity.lq("StartDateTime=");
-        mirorelEntity.lq(AI.p(s.E("start_datetime"), false, true).yj(""));
+        mirorelEntity.lq(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
         mirorelEntity.lq("&EndDateTime=");
-        mirorelEntity.lq(AI.p(s.E("end_datetime"), false, true).yj(""));
+        mirorelEntity.lq(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
         mirorelEntity.lq("&");
       }
 

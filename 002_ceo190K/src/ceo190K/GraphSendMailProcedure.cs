@@ -38,7 +38,7 @@ namespace ceo190K
             String[] fin = new String[] { "Subject", "Content", "ToRecipients" };
             String[] mapped = new String[] { "Subject", "Body/Content", "ToRecipients" };
 
-            Vt FormatJSON = new Vt();
+            JsonPathWriter FormatJSON = new JsonPathWriter();
             FormatJSON.B(false);
             fe = !AL.fM(idv);
             if (!fe)

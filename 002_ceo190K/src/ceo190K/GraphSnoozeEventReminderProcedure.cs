@@ -35,7 +35,7 @@ namespace ceo190K
                 args = new Object[] { "DateTime and TimeZone" };
                 throw GraphResources.K("500", "Columns {0} are required", args);
             }
-            AI prompt = AI.j(localTime);
+            ServiceDateTime prompt = ServiceDateTime.j(localTime);
             localTime = prompt.yj("");
             String content = "{ \n \"newReminderTime\": { \n \"dateTime\": \" " + localTime + "\", \n \"timeZone\": \"" + timeZone + "\" \n }\n}";
 

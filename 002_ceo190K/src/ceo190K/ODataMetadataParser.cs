@@ -500,7 +500,7 @@ namespace ceo190K {
                     } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
-                        column.e = gEd.G(B.B("Type"));
+                        column.e = ODataLiterals.G(B.B("Type"));
                         column.T = AL.tH(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
                         if (!AL.fM(B.B("Scale")) && AL.QJ(B.B("Scale"))) {

@@ -2183,7 +2183,7 @@ namespace ceo190K
 
         protected internal virtual string K(string value, string dataType, string enumType)
         {
-            string formatted = gEd.T(dataType, value, this.odataVersion, enumType, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.X, false, this.dff);
+            string formatted = ODataLiterals.T(dataType, value, this.odataVersion, enumType, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.X, false, this.dff);
             return formatted;
         }
 
@@ -2722,17 +2722,17 @@ namespace ceo190K
                         {
                             if (!sortKeys)
                             {
-                                keyPath.lq((first ? "" : ",")).lq(name).lq("=").lq(gEd
+                                keyPath.lq((first ? "" : ",")).lq(name).lq("=").lq(ODataLiterals
                                     .H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                             }
                             else
                             {
-                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + gEd.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
+                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
                             }
                         }
                         else
                         {
-                            keyPath.lq(gEd.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                            keyPath.lq(ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                         }
 
                         first = false;

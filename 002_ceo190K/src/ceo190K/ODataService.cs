@@ -25,7 +25,7 @@ namespace ceo190K {
                 protected internal string dfz = "yyyy-MM-dd'T'HH:mm:ss.fffzzz"; //Edm.DateTimeOffset date time format with milliseconds and Offset
                 protected internal string P = null;
                 protected internal double dga = -1;
-                protected internal AI dgb = new AI();
+                protected internal ServiceDateTime dgb = new ServiceDateTime();
                 protected internal bool dgc = false;
                 private EdmModel metadata = null;
                 private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
@@ -280,9 +280,9 @@ namespace ceo190K {
 
                     if(AL.fM(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
                         }else{
-                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 
@@ -380,9 +380,9 @@ namespace ceo190K {
                     }
                     if(AL.fM(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = gEd.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
+                            postData = ODataLiterals.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
                         }else{
-                            postData = gEd.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 

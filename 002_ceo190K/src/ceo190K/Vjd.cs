@@ -60,16 +60,16 @@ namespace ceo190K {
 			version = W();
 			w.yh("odataversion", W().ToString().Replace(',', '.'));
 			T(w, QueryHelpers.Y(context, fromTable, false));
-			w.yh("sourceid", fromSetUrl + "(" + gEd.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+			w.yh("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 			w.yh("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);
 			if (!check) {
-				w.yh("destinationid", navProperty + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+				w.yh("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
 			}
 			else {
 				check = !isCollection || !(version >= 4d);
 				if (!check) {
-					w.yh("destinationid", refSetUrl + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+					w.yh("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 				}
 				else {
 					check = isCollection || !(version <= 3d);

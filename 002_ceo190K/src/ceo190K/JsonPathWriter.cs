@@ -2,7 +2,7 @@ using System;
 
 namespace ceo190K
 {
-	internal class Vt {
+	internal class JsonPathWriter {
 		private ObjectList rootNodes;
 		private JsonNode current;
 
@@ -10,7 +10,7 @@ namespace ceo190K
 		protected internal bool amp = false;
 		protected internal bool J = true;
 
-		public Vt() {
+		public JsonPathWriter() {
 			rootNodes = new ObjectList();
 		}
 
