@@ -67,7 +67,7 @@ namespace ceo190K {
 		private string responseContentType = "";
 		private int statusCode = 0;
 		private string statusText = "";
-		private IE listener = null;
+		private IResponseEvents listener = null;
 		private readonly OrderedNameMap responseHeaders = new OrderedNameMap();
 		private readonly OrderedNameMap cookies = new OrderedNameMap();
 		private string issuer = "";
@@ -95,7 +95,7 @@ namespace ceo190K {
 		/// <summary>The body to send.</summary>
 		public string p() { return body ?? ""; }
 		/// <summary>Hands the response to a listener: its headers, then its body in chunks, then the end of the record.</summary>
-		public void S(IE responseListener) { listener = responseListener; }
+		public void S(IResponseEvents responseListener) { listener = responseListener; }
 		/// <summary>
 		/// Parses what the listener's decoder has taken so far: the readers behind the listener read
 		/// the text as it comes, so nothing waits here.

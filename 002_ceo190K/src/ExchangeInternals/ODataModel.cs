@@ -64,12 +64,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>The message table of a layer: v gives a message in a language.</summary>
-	internal interface IP {
+	internal interface IMessageTable {
 		string v(string language, string message);
 	}
 
 	/// <summary>The events of an HTTP response: its headers (M) and its body as byte chunks (c, type 1).</summary>
-	internal interface IE {
+	internal interface IResponseEvents {
 		void M(string name, string value);
 		void c(int type, long position, int length, byte[] buffer);
 	}
@@ -79,7 +79,7 @@ namespace ceo190K {
 		void q(int index);
 	}
 
-	/// <summary>Takes decoded characters (from AC).</summary>
+	/// <summary>Takes decoded characters (from CharsetDecoder).</summary>
 	internal interface bL {
 		void s(char[] buffer, int start, int length);
 	}
@@ -89,7 +89,7 @@ namespace ceo190K {
 	/// version (aU), whether to add the headers to the output (aO) from which response (ae) and URL
 	/// (gz), the text in chunks (te); ga tells whether it has read all it wants, gg finishes a record.
 	/// </summary>
-	internal interface Vzr {
+	internal interface IResponseReader {
 		void at(string charset);
 		void ai(string contentType);
 		void aU(string version);
@@ -102,11 +102,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
-	internal class AC {
+	internal class CharsetDecoder {
 		private readonly Decoder decoder;
 		private readonly bL sink;
 
-		public AC(string charset, bL sink) {
+		public CharsetDecoder(string charset, bL sink) {
 			Encoding encoding;
 			try {
 				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));
@@ -161,7 +161,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A sent request: its HTTP exchange (L) and the body read as bytes (g) or as text (F).</summary>
-	internal class Vzj {
+	internal class SentRequest {
 		public HttpExchange L = null;
 		public byte[] g = null;
 		public string F = null;

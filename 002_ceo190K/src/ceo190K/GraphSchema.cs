@@ -591,7 +591,7 @@ namespace ceo190K {
     private static string[] directTables = new string[] {"Events", "EventAttachments", "MessageAttachments"};
   }
 
-  internal class GraphResources : IP {
+  internal class GraphResources : IMessageTable {
 
     private TypedHashtable<string, string> translations = null;
 

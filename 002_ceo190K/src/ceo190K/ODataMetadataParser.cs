@@ -3,7 +3,7 @@ using System.Xml.XPath;
 using System;
 using ceo190K;
 namespace ceo190K {
-    internal class ODataMetadataParser : ODataService, Vzr, IXmlEventHandler {
+    internal class ODataMetadataParser : ODataService, IResponseReader, IXmlEventHandler {
         private bool includeEntityTypes;
         internal XmlEventReader B = null;
         private string currentPath = "";

@@ -144,7 +144,7 @@ namespace ceo190K {
     /// chosen from the content type. The readers are set up so that entries, navigation
     /// collections, etags, ids, counts and next-page links become result rows.
     /// </summary>
-    internal partial class ODataResponseReader : ODataService, Vzr, Vs, VA, Vu {
+    internal partial class ODataResponseReader : ODataService, IResponseReader, Vs, VA, Vu {
         private string fullUrl;
         /// <summary>
         /// After the first failure this field is set and every later chunk is ignored. The failure
@@ -763,7 +763,7 @@ namespace ceo190K {
     /// <summary>
     /// Supplies Japanese translations of the connector's error messages.
     /// </summary>
-    internal class ODataResources : IP {
+    internal class ODataResources : IMessageTable {
         private TypedHashtable<string, string> translations = null;
         protected internal ODataResources() {
             translations = new TypedHashtable<string, string>();

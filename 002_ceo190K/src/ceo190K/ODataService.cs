@@ -107,7 +107,7 @@ namespace ceo190K {
                         postData = "";
                     }
 
-                    Vzj response = null;
+                    SentRequest response = null;
                     if(method.Equals("POST")) {
                         response = SendRequest(url,"",request,reader,method,false,mode);
                     }else if(method.Equals("GET")) {
@@ -292,7 +292,7 @@ namespace ceo190K {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
                     }
                     
-                    Vzj response = null;
+                    SentRequest response = null;
                     if(method.Equals("POST")) {
                         response = SendRequest(url,postData,request,reader,"POST",false,"");
                     }else if(method.Equals("PUT")) {
@@ -471,7 +471,7 @@ namespace ceo190K {
                     string batchId = dfv.nU("batchid");
                     request.xi("multipart/mixed; boundary=batch_" + batchId);
 
-                    Vzj response = SendRequest(url,postData,request,null,"POST",true,"");
+                    SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
                     string body = response.F;
                     MultipartParts parts = new MultipartParts();
                     parts.m(body);
@@ -551,7 +551,7 @@ namespace ceo190K {
                     if(dga >= 4) {
                         linksUrl = url + navigation + "/$ref/";
                     }
-                    Vzj response = SendRequest(linksUrl,"",request,null,"GET",true,"");
+                    SentRequest response = SendRequest(linksUrl,"",request,null,"GET",true,"");
 
                     string contentType = response.L.M();
 
@@ -775,9 +775,9 @@ namespace ceo190K {
                         }
                     }
                 }
-                private Vzj SendRequest(string url, string body, HttpRequestSettings request, Vzr reader, string method, bool readText, string mode) {
+                private SentRequest SendRequest(string url, string body, HttpRequestSettings request, IResponseReader reader, string method, bool readText, string mode) {
 
-                    Vzj result = new Vzj();
+                    SentRequest result = new SentRequest();
                     HttpExchange http = null;
                     VzF handler = null;
                     try {

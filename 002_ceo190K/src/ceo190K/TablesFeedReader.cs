@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The table Feed reader implementation
 	/// </summary>
-	internal class TablesFeedReader : ODataService, Vzr, IXmlEventHandler, IJsonReaderEvents {
+	internal class TablesFeedReader : ODataService, IResponseReader, IXmlEventHandler, IJsonReaderEvents {
 
 		/// <summary>
 		/// Receives xml parser events; te() routes chunks here only when the content type resolved

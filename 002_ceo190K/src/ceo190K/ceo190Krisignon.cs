@@ -67,7 +67,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class Vzd : IP {
+  internal class Vzd : IMessageTable {
     private TypedHashtable<string, string> valueMap = null;
 
     protected internal Vzd() {
@@ -210,21 +210,21 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzF : IE, j, bL {
-    Vzr reader = null;
+  internal class VzF : IResponseEvents, j, bL {
+    IResponseReader reader = null;
     HttpExchange parser = null;
     string charset = "utf-8";
     string requiredHeader = null;
     string requiredValue = null;
     bool headerMatched = true;
     public OperationException v = null;
-    AC decoder = null;
+    CharsetDecoder decoder = null;
 
     /// <summary>
     /// The header spec f is read as "Name: value", split at the first ':' with the value trimmed.
     /// If f is empty, no header is required and headerMatched stays true.
     /// </summary>
-    internal VzF(Vzr a, HttpExchange e, string f) : base() {
+    internal VzF(IResponseReader a, HttpExchange e, string f) : base() {
       reader = a;
       parser = e;
       parser.S(this);
@@ -339,7 +339,7 @@ namespace ceo190K {
         if (decoder == null) {
           // The decoder is created on the first data chunk, so it uses whatever charset the
           // Content-Type header left in place. A later header cannot change it.
-          decoder = new AC(charset, this);
+          decoder = new CharsetDecoder(charset, this);
         }
         decoder.m(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.

@@ -788,7 +788,7 @@ namespace System.Data.CData.OAuthUtilities {
 				// The Authorization header is cleared after the request.
 				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
 			}
-			HttpPostData.S((IE)new NullOAuthEventHandler());
+			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			if(!AL.fM(DataForm))
 			{
 				HttpPostData.r(DataForm);
@@ -1000,7 +1000,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
-			HttpPostData.S((IE)new NullOAuthEventHandler());
+			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			try{
 				Send2LeggedRequest(RequestTokenURL, HttpConfigObj, HttpPostData);
 			} finally{
@@ -1168,7 +1168,7 @@ namespace System.Data.CData.OAuthUtilities {
 	/// <summary>
 	/// Receives the request's events and ignores every one of them.
 	/// </summary>
-	internal sealed class NullOAuthEventHandler : IE, j {
+	internal sealed class NullOAuthEventHandler : IResponseEvents, j {
 
 		public void l(int code, string text) {
 		}
