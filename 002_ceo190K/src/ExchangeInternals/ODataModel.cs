@@ -130,7 +130,7 @@ namespace ceo190K {
 	/// An operation of a session-based service: n sends a body to a URL with the connection's
 	/// settings; T keeps the last response, whose cookies (T.k()) later calls read.
 	/// </summary>
-	internal class Vzs {
+	internal class SessionOperationBase {
 		protected internal HttpExchange T = null;
 
 		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {

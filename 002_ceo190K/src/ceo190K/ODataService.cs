@@ -779,7 +779,7 @@ namespace ceo190K {
 
                     SentRequest result = new SentRequest();
                     HttpExchange http = null;
-                    VzF handler = null;
+                    ResponseStreamHandler handler = null;
                     try {
                         if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
                             OperationItem settings = dfv.qJ();
@@ -807,7 +807,7 @@ namespace ceo190K {
                                 reader.ae(http);
                                 reader.gz(url);
                             }
-                            handler = new VzF(reader,http,dfv.nU("requireheader"));
+                            handler = new ResponseStreamHandler(reader,http,dfv.nU("requireheader"));
                             handler.x(dfw);
                         }
 

@@ -3,7 +3,7 @@ using System;
 using System.Collections;
 
 namespace ceo190K {
-  internal class Vzu : Vzs, IOperation {
+  internal class SessionLoginOperation : SessionOperationBase, IOperation {
     public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
@@ -43,7 +43,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzW : Vzs, IOperation {
+  internal class SessionLogoutOperation : SessionOperationBase, IOperation {
     public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
@@ -210,7 +210,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzF : IResponseEvents, j, bL {
+  internal class ResponseStreamHandler : IResponseEvents, j, bL {
     IResponseReader reader = null;
     HttpExchange parser = null;
     string charset = "utf-8";
@@ -224,7 +224,7 @@ namespace ceo190K {
     /// The header spec f is read as "Name: value", split at the first ':' with the value trimmed.
     /// If f is empty, no header is required and headerMatched stays true.
     /// </summary>
-    internal VzF(IResponseReader a, HttpExchange e, string f) : base() {
+    internal ResponseStreamHandler(IResponseReader a, HttpExchange e, string f) : base() {
       reader = a;
       parser = e;
       parser.S(this);
