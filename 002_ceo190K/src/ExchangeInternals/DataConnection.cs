@@ -105,7 +105,7 @@ namespace ceo190K {
 			OperationItem[] rows = context.Published();
 			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
 				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {
-				lastWrite = new Lq(query.GetStatement().GetTable(), new SimpleList<OperationItem>(rows), null, query);
+				lastWrite = new LastModification(query.GetStatement().GetTable(), new SimpleList<OperationItem>(rows), null, query);
 			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
@@ -122,10 +122,10 @@ namespace ceo190K {
 		}
 
 		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (sys_identity), or null.</summary>
-		private Lq lastWrite;
+		private LastModification lastWrite;
 		private readonly string id = Guid.NewGuid().ToString("N");
 
-		internal Lq ii() {
+		internal LastModification ii() {
 			return lastWrite;
 		}
 
@@ -135,8 +135,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The connection's cache database (none is kept).</summary>
-		internal mH L() {
-			return new mH();
+		internal CacheDatabase L() {
+			return new CacheDatabase();
 		}
 
 		/// <summary>Writes a message to the connection's log.</summary>
@@ -192,14 +192,14 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables of the given types (all when none are given), sorted when the options ask.</summary>
-		internal tV l(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, Pr options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
 				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.I(t, info.GetTableType()))) {
 					found.Add(info);
 				}
 			}
-			tV tables = new tV(found);
+			TableListing tables = new TableListing(found);
 			if (options != null && options.k) {
 				tables.G();
 			}
@@ -207,19 +207,19 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables when the table types are customized (the provider keeps one kind).</summary>
-		internal tV w(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing w(string catalog, string schema, string table, string[] tableTypes, Pr options) {
 			return l(catalog, schema, table, tableTypes, options);
 		}
 
-		internal tV r(string catalog, string schema, string view) {
-			return new tV(GetViews(catalog, schema, view));
+		internal TableListing r(string catalog, string schema, string view) {
+			return new TableListing(GetViews(catalog, schema, view));
 		}
 
 		/// <summary>Tables and views together.</summary>
-		internal tV g(string catalog, string schema, string table, bool includeHidden) {
+		internal TableListing g(string catalog, string schema, string table, bool includeHidden) {
 			List<TableInfo> found = new List<TableInfo>(GetTables(catalog, schema, table));
 			found.AddRange(GetViews(catalog, schema, table));
-			return new tV(found);
+			return new TableListing(found);
 		}
 
 		/// <summary>The columns of a table, or of every table when none is named.</summary>
@@ -243,8 +243,8 @@ namespace ceo190K {
 			return new ForeignKeyInfo[0];
 		}
 
-		internal Or a(string catalog, string schema, string procedure, bool includeHidden) {
-			return new Or(GetProcedures(catalog, schema, procedure));
+		internal ProcedureListing a(string catalog, string schema, string procedure, bool includeHidden) {
+			return new ProcedureListing(GetProcedures(catalog, schema, procedure));
 		}
 
 		internal Oq ml(string catalog, string schema, string procedure) {
@@ -252,14 +252,14 @@ namespace ceo190K {
 		}
 
 		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>
-		internal YF mg(string catalog, string schema, string table) {
+		internal IndexListing mg(string catalog, string schema, string table) {
 			List<IndexInfo> found = new List<IndexInfo>();
 			foreach (ColumnInfo column in J(catalog, schema, table, null)) {
 				if (column.GetIsKey()) {
 					found.Add(new IndexInfo(GetCatalogName(), GetSchemaName(), column.GetTableName(), "PrimaryKey", column.GetColumnName(), true, true, 0, "A", 1, null));
 				}
 			}
-			return new YF(found);
+			return new IndexListing(found);
 		}
 
 		public string GetConnectionProperty(string name) {

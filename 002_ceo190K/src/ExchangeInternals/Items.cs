@@ -260,7 +260,7 @@ namespace ceo190K {
 			this.item = item;
 		}
 		/// <summary>A view of a positional row: each column of its index, under the prefix, with the value at its place.</summary>
-		public ItemView(string prefix, IrP row) {
+		public ItemView(string prefix, PositionalRow row) {
 			item = new OperationItem();
 			foreach (string name in row.Index.Keys()) {
 				int place = Convert.ToInt32(row.Index.p(name));

@@ -116,11 +116,11 @@ namespace ceo190K {
 	/// A positional row: the values in column order and the map from each lower-case column name to
 	/// its place.
 	/// </summary>
-	internal sealed class IrP {
+	internal sealed class PositionalRow {
 		internal readonly OrderedNameMap Index;
 		internal readonly ObjectList Values;
 
-		public IrP(bool ignoreCase, OrderedNameMap index, ObjectList values, object extra) {
+		public PositionalRow(bool ignoreCase, OrderedNameMap index, ObjectList values, object extra) {
 			Index = index;
 			Values = values;
 		}
@@ -157,8 +157,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Tables or views of the data connection.</summary>
-	internal sealed class tV : KListing<TableInfo> {
-		public tV(IEnumerable<TableInfo> items) : base(items) { }
+	internal sealed class TableListing : KListing<TableInfo> {
+		public TableListing(IEnumerable<TableInfo> items) : base(items) { }
 
 		public TableInfo j(int i) {
 			return items[i];
@@ -179,8 +179,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Indexes of the data connection.</summary>
-	internal sealed class YF : KListing<IndexInfo> {
-		public YF(IEnumerable<IndexInfo> items) : base(items) { }
+	internal sealed class IndexListing : KListing<IndexInfo> {
+		public IndexListing(IEnumerable<IndexInfo> items) : base(items) { }
 
 		public IndexInfo u(int i) {
 			return items[i];
@@ -192,8 +192,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Stored procedures of the data connection.</summary>
-	internal sealed class Or : KListing<SpInfo> {
-		public Or(IEnumerable<SpInfo> items) : base(items) { }
+	internal sealed class ProcedureListing : KListing<SpInfo> {
+		public ProcedureListing(IEnumerable<SpInfo> items) : base(items) { }
 
 		public SpInfo Q(int i) {
 			return items[i];
@@ -241,13 +241,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>The last INSERT, UPDATE or DELETE of a connection: its table (N), result rows (u), batch (Q) and statement (D).</summary>
-	internal sealed class Lq {
+	internal sealed class LastModification {
 		private readonly SqlTable table;
 		private readonly SimpleList<OperationItem> results;
 		private readonly string batch;
 		private readonly SqlParser parser;
 
-		public Lq(SqlTable table, SimpleList<OperationItem> results, string batch, SqlParser parser) {
+		public LastModification(SqlTable table, SimpleList<OperationItem> results, string batch, SqlParser parser) {
 			this.table = table;
 			this.results = results;
 			this.batch = batch;
@@ -264,14 +264,14 @@ namespace ceo190K {
 	/// The cache database of a connection. The Exchange provider keeps none, so no cached table can
 	/// be opened (A fails).
 	/// </summary>
-	internal sealed class mH {
+	internal sealed class CacheDatabase {
 		public IResultSet A(string table) {
 			throw new OperationException("", XI.u("The table [{0}] is not cached.", table));
 		}
 	}
 
 	/// <summary>A query a connection ran: id (P), connection (x), text (l), running (F), start (A), rows (bgj).</summary>
-	internal sealed class OI {
+	internal sealed class QueryStat {
 		public string P;
 		public string x;
 		public string l;
@@ -282,12 +282,12 @@ namespace ceo190K {
 
 	/// <summary>The queries the connections of the process ran (sys_querystats).</summary>
 	internal static class OE {
-		private static readonly List<OI> queries = new List<OI>();
+		private static readonly List<QueryStat> queries = new List<QueryStat>();
 		private static int lastId;
 
 		/// <summary>Keeps a query that starts running.</summary>
-		public static OI Y(string connectionId, string sql) {
-			OI stats = new OI { x = connectionId, l = sql, F = true, A = new ServiceDateTime() };
+		public static QueryStat Y(string connectionId, string sql) {
+			QueryStat stats = new QueryStat { x = connectionId, l = sql, F = true, A = new ServiceDateTime() };
 			lock (queries) {
 				stats.P = (++lastId).ToString(CultureInfo.InvariantCulture);
 				queries.Add(stats);
@@ -296,7 +296,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The queries of a connection and with an id (null for any).</summary>
-		public static OI[] r(string connectionId, string id) {
+		public static QueryStat[] r(string connectionId, string id) {
 			lock (queries) {
 				return queries.FindAll(s => (AL.fM(connectionId) || s.x == connectionId) && (AL.fM(id) || s.P == id)).ToArray();
 			}
@@ -307,10 +307,10 @@ namespace ceo190K {
 	/// The REPLICATE jobs of a connection (sys_syncstatus). The Exchange provider keeps no cache
 	/// database to replicate to, so there are none.
 	/// </summary>
-	internal sealed class Og {
-		private Og() { }
+	internal sealed class ReplicationJobs {
+		private ReplicationJobs() { }
 
-		public static Og N(ExchangeDataConnection connection, string connectionId) { return new Og(); }
+		public static ReplicationJobs N(ExchangeDataConnection connection, string connectionId) { return new ReplicationJobs(); }
 
 		public void I(SqlReplicateStatement replicate) { }
 		public bool Q() { return false; }
@@ -371,10 +371,10 @@ namespace ceo190K {
 	/// Resolves the column references of a metadata query against the columns of its table (by
 	/// lower-case table name).
 	/// </summary>
-	internal sealed class YI {
+	internal sealed class ColumnResolver {
 		private TypedHashtable<string, TableColumns> tables = new TypedHashtable<string, TableColumns>();
 
-		public YI(ExchangeDataConnection connection) { }
+		public ColumnResolver(ExchangeDataConnection connection) { }
 
 		public void m(SqlParser parser, TypedHashtable<string, TableColumns> tableColumns) {
 			tables = tableColumns;
@@ -397,11 +397,11 @@ namespace ceo190K {
 	/// Walks a metadata query and checks that each column it names is a column of the table; an
 	/// unknown column fails the query.
 	/// </summary>
-	internal sealed class KP : ISqlQueryVisitor {
-		private readonly YI resolver;
+	internal sealed class ColumnCheckVisitor : ISqlQueryVisitor {
+		private readonly ColumnResolver resolver;
 		private readonly string table;
 
-		public KP(ExchangeDataConnection connection, YI resolver, string catalog, string schema, string table, TypedHashtable<string, TableColumns> tableColumns) {
+		public ColumnCheckVisitor(ExchangeDataConnection connection, ColumnResolver resolver, string catalog, string schema, string table, TypedHashtable<string, TableColumns> tableColumns) {
 			this.resolver = resolver;
 			this.table = table;
 		}
@@ -420,18 +420,18 @@ namespace ceo190K {
 	}
 
 	/// <summary>The metadata tables answer a whole query themselves: the result is complete.</summary>
-	internal sealed class Km : QueryEvaluationResult {
-		public Km(SQLQuery query) : base(query) { }
+	internal sealed class CompleteEvaluationResult : QueryEvaluationResult {
+		public CompleteEvaluationResult(SQLQuery query) : base(query) { }
 	}
 
 	/// <summary>
 	/// The rows of a metadata table as a query reads them: the columns it selects (of the table's
 	/// columns, or those of the connection when none are given) and its LIMIT.
 	/// </summary>
-	internal sealed class qg : IResultSet {
+	internal sealed class MetadataResultSet : IResultSet {
 		private readonly ItemResultSet rows;
 
-		public qg(SimpleList<OperationItem> rows, SqlQueryStatement statement, ExchangeDataConnection connection, TableColumns columns) {
+		public MetadataResultSet(SimpleList<OperationItem> rows, SqlQueryStatement statement, ExchangeDataConnection connection, TableColumns columns) {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {

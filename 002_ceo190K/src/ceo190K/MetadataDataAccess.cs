@@ -123,7 +123,7 @@ namespace ceo190K {
 
 		public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query)
 		{
-			EvdeFen.Sql.IQueryEvaluationResult result = new Km(query);
+			EvdeFen.Sql.IQueryEvaluationResult result = new CompleteEvaluationResult(query);
 			return result;
 		}
 
@@ -327,9 +327,9 @@ namespace ceo190K {
 					// The metadata is keyed by the lower-cased table name as written in the query.
 					tableMetadata.tk(select.GetTableName().ToLower(), new TableColumns(columns));
 				}
-				YI resolver = new YI(this.dataConnection);
+				ColumnResolver resolver = new ColumnResolver(this.dataConnection);
 				resolver.m(parser, tableMetadata);
-				KP visitor = new KP(this.dataConnection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableMetadata);
+				ColumnCheckVisitor visitor = new ColumnCheckVisitor(this.dataConnection, resolver, table.GetCatalog(), table.GetSchema(), table.GetName(), tableMetadata);
 				select.Accept(visitor);
 			}
 			// When this check on maxRows holds, no rows are fetched at all. The resolver and
@@ -337,7 +337,7 @@ namespace ceo190K {
 			condition = PK.T(maxRows);
 			if (condition)
 			{
-				qg emptyResult = new qg(new SimpleList<OperationItem>(), select, this.dataConnection, null);
+				MetadataResultSet emptyResult = new MetadataResultSet(new SimpleList<OperationItem>(), select, this.dataConnection, null);
 				return emptyResult;
 			}
 			string columnName = null;
@@ -658,7 +658,7 @@ namespace ceo190K {
 
 			// Rows is null when the criteria ruled everything out or the table name matched no
 			// branch; either way the caller gets an empty result, not an error.
-			qg result = new qg(rows ?? new SimpleList<OperationItem>(), select, this.dataConnection, null);
+			MetadataResultSet result = new MetadataResultSet(rows ?? new SimpleList<OperationItem>(), select, this.dataConnection, null);
 			return result;
 		}
 
@@ -731,7 +731,7 @@ namespace ceo190K {
 			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
 			options.o = false;
 			options.k = ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
-			tV tables;
+			TableListing tables;
 			bool condition;
 			try
 			{
@@ -790,7 +790,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetIdentityRows()
 		{
 			// Describes the outcome of the last write. With no stored result, the table is empty.
-			Lq lastResult = this.dataConnection.ii();
+			LastModification lastResult = this.dataConnection.ii();
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = lastResult != null;
 			if (condition)
@@ -869,7 +869,7 @@ namespace ceo190K {
 				{
 					// When no entries are held in memory, they are read from the cached
 					// LastResultInfo set. If that set cannot be opened, the result is empty.
-					mH cache = this.dataConnection.L();
+					CacheDatabase cache = this.dataConnection.L();
 					EvdeFen.Sql.IResultSet resultSet;
 					TableColumns metadata;
 					try
@@ -933,7 +933,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetIndexRows(string catalog, string schema, string table)
 		{
-			YF indexes = null;
+			IndexListing indexes = null;
 			indexes = this.dataConnection.mg(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -968,7 +968,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetViewRows(string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
 		{
-			tV views = this.dataConnection.r(catalog, schema, table);
+			TableListing views = this.dataConnection.r(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
@@ -1006,7 +1006,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
-			tV tables = this.dataConnection.g(catalog, schema, table, false);
+			TableListing tables = this.dataConnection.g(catalog, schema, table, false);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -1076,7 +1076,7 @@ namespace ceo190K {
 				// That order is six fixed columns, then every customTables extra, then every
 				// customViews extra. With 2 table extras and 1 view extra, each row carries 9
 				// values.
-				OperationItem row = new PublishedItem(new ItemView("", new IrP(false, tablesViewsColumnIndex, values, null)), true);
+				OperationItem row = new PublishedItem(new ItemView("", new PositionalRow(false, tablesViewsColumnIndex, values, null)), true);
 				rows.Add(row);
 			}
 			SimpleList<OperationItem> result = rows;
@@ -1339,7 +1339,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
 		{
-			Or procedures = this.dataConnection.a(catalog, schema, procedure, false);
+			ProcedureListing procedures = this.dataConnection.a(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
 			// ProcedureName is read without pattern matching and then treated as the pattern.
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1428,8 +1428,8 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetQueryStatsRows(string connectionId, string id)
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			OI[] stats = OE.r(connectionId, id);
-			foreach (OI entry in stats)
+			QueryStat[] stats = OE.r(connectionId, id);
+			foreach (QueryStat entry in stats)
 			{
 				rows.Add(ToQueryStatsRow(entry));
 			}
@@ -1448,7 +1448,7 @@ namespace ceo190K {
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(query).GetReplicate();
 			}
-			Og status = Og.N(this.dataConnection, this.dataConnection.yZ());
+			ReplicationJobs status = ReplicationJobs.N(this.dataConnection, this.dataConnection.yZ());
 			status.I(replicate);
 			while (status.Q())
 			{
@@ -1487,7 +1487,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		private static OperationItem ToQueryStatsRow(OI stats)
+		private static OperationItem ToQueryStatsRow(QueryStat stats)
 		{
 			OperationItem row = OY.G();
 			row.yh("Id", stats.P);
