@@ -133,11 +133,11 @@ namespace ceo190K {
 				}
 				return result;
 			}
-			if (AL.tS(collection, dW.k)) {
-				DataTable result = new DataTable(dW.k);
+			if (AL.tS(collection, SchemaCollections.k)) {
+				DataTable result = new DataTable(SchemaCollections.k);
 				result.Columns.Add("CollectionName");
 				result.Columns.Add("NumberOfRestrictions", typeof(int));
-				result.Rows.Add(dW.k, 0);
+				result.Rows.Add(SchemaCollections.k, 0);
 				result.Rows.Add("Tables", 3);
 				result.Rows.Add("Columns", 4);
 				return result;
@@ -146,7 +146,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Reads or, given "name=value", sets one setting of the data connection; returns its value.</summary>
-		internal string T(VVF config) {
+		internal string T(ConfigSetting config) {
 			ExchangeDataConnection connection = DataConnection;
 			if (config.Value != null) {
 				connection.SetConnectionProperty(AL.Md(config.Name), config.Value);
@@ -156,11 +156,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>A configuration setting given as "name" or "name=value".</summary>
-	internal sealed class VVF {
+	internal sealed class ConfigSetting {
 		internal readonly string Name;
 		internal readonly string Value;
 
-		public VVF(string config) {
+		public ConfigSetting(string config) {
 			int eq = (config ?? "").IndexOf('=');
 			Name = eq < 0 ? (config ?? "").Trim() : config.Substring(0, eq).Trim();
 			Value = eq < 0 ? null : config.Substring(eq + 1).Trim();
@@ -168,28 +168,28 @@ namespace ceo190K {
 	}
 
 	/// <summary>The names of the schema collections.</summary>
-	internal static class dW {
+	internal static class SchemaCollections {
 		internal const string k = "MetaDataCollections";
 	}
 
 	/// <summary>The connections' shared entries, by connection string: each keeps its settings (I).</summary>
-	internal sealed class CX {
+	internal sealed class PoolEntry {
 		internal DbConnectionStringBuilder I;
 	}
 
 	/// <summary>The pool of connection entries (I gives the one instance).</summary>
-	internal sealed class NN {
-		private static readonly NN instance = new NN();
-		private readonly Dictionary<string, CX> entries = new Dictionary<string, CX>();
+	internal sealed class ConnectionPool {
+		private static readonly ConnectionPool instance = new ConnectionPool();
+		private readonly Dictionary<string, PoolEntry> entries = new Dictionary<string, PoolEntry>();
 
-		internal static NN I() {
+		internal static ConnectionPool I() {
 			return instance;
 		}
 
 		/// <summary>The entry of a connection string; null when none was made.</summary>
-		internal CX I(string connectionString) {
+		internal PoolEntry I(string connectionString) {
 			lock (entries) {
-				CX entry;
+				PoolEntry entry;
 				return connectionString != null && entries.TryGetValue(connectionString, out entry) ? entry : null;
 			}
 		}
@@ -208,7 +208,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The language of the provider's messages.</summary>
-	internal static class AV {
+	internal static class MessageLanguage {
 		/// <summary>The language set with Y.</summary>
 		internal static string asi = "en";
 
@@ -224,19 +224,19 @@ namespace ceo190K {
 	}
 
 	/// <summary>The provider's error, as a DbException; L turns any error into one.</summary>
-	internal sealed class bEs : DbException {
-		private bEs(string message, Exception inner) : base(message, inner) { }
+	internal sealed class ProviderException : DbException {
+		private ProviderException(string message, Exception inner) : base(message, inner) { }
 
 		internal static Exception L(Exception error) {
 			if (error is DbException || error is ArgumentException) {
 				return error;
 			}
-			return new bEs(error.Message, error);
+			return new ProviderException(error.Message, error);
 		}
 	}
 
 	/// <summary>The functions registered for every connection.</summary>
-	internal static class Yu {
+	internal static class ConnectionFunctions {
 		internal static readonly List<IFunction> functions = new List<IFunction>();
 
 		internal static void C(IFunction function) {

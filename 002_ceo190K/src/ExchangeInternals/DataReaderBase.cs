@@ -827,12 +827,12 @@ namespace EvdeFen.ADO.NET.Exchange
         {
             string text = message ?? (code == 300 ? "The data reader is closed." : code == 302 ? "No data exists for the row or column." : "Data reader error " + code + ".");
             Exception inner = args != null && args.Length > 0 ? args[0] as Exception : null;
-            return bEs.L(new OperationException(code.ToString(CultureInfo.InvariantCulture), inner == null && args != null && args.Length > 0 ? XI.u(text, args) : text));
+            return ProviderException.L(new OperationException(code.ToString(CultureInfo.InvariantCulture), inner == null && args != null && args.Length > 0 ? XI.u(text, args) : text));
         }
 
         static Exception Failure(string code, string format, object[] args)
         {
-            return bEs.L(new OperationException(code, XI.u(format, args)));
+            return ProviderException.L(new OperationException(code, XI.u(format, args)));
         }
 
         static object ToDateTime(object value)

@@ -603,7 +603,7 @@ namespace ceo190K {
     public string v(string language, string message) {
       string result = message;
 
-      if (language.Equals(AV.asi)) {
+      if (language.Equals(MessageLanguage.asi)) {
         string theReplace = translations.E(message);
         if (AL.fM(theReplace) == false) {
           result = theReplace;
@@ -613,7 +613,7 @@ namespace ceo190K {
     }
 
     public static OperationException K(string code, string message, params object[] args) {
-      OperationException result = AV.B(dkf, code, message, args);
+      OperationException result = MessageLanguage.B(dkf, code, message, args);
       return result;
     }
     public static GraphResources dkf = new GraphResources();

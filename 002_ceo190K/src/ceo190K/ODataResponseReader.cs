@@ -788,12 +788,12 @@ namespace ceo190K {
             translations.tk("The OAuthClientId and OAuthClientSecret values must be specified.", "OAuthClientIdとOAuthClientSecretの値を指定する必要があります。");
         }
         /// <summary>
-        /// A message is translated only for the AV.asi language and only when a translation exists.
+        /// A message is translated only for the MessageLanguage.asi language and only when a translation exists.
         /// Otherwise the original text is returned.
         /// </summary>
         public string v(string language, string message) {
             string text = message;
-            if (language.Equals(AV.asi)) {
+            if (language.Equals(MessageLanguage.asi)) {
                 string translated = this.translations.E(message);
                 if (!AL.fM(translated)) {
                     text = translated;
@@ -803,10 +803,10 @@ namespace ceo190K {
             return result;
         }
         /// <summary>
-        /// Builds an error through AV.B using this class's translations.
+        /// Builds an error through MessageLanguage.B using this class's translations.
         /// </summary>
         public static OperationException CreateError(string code, string message, params object[] args) {
-            OperationException result = AV.B(Instance, code, message, args);
+            OperationException result = MessageLanguage.B(Instance, code, message, args);
             return result;
         }
         public static ODataResources Instance = new ODataResources();

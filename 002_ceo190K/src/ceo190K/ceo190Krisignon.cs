@@ -77,9 +77,9 @@ namespace ceo190K {
     public string v(string name, string value) {
       string result = value;
 
-      // Only the property named AV.asi is remapped. For any other property, or when the map has no
+      // Only the property named MessageLanguage.asi is remapped. For any other property, or when the map has no
       // value, the input value is returned unchanged.
-      if (name.Equals(AV.asi)) {
+      if (name.Equals(MessageLanguage.asi)) {
         string mapped = valueMap.E(value);
         if(!AL.fM(mapped)) {
           result = mapped;
@@ -90,7 +90,7 @@ namespace ceo190K {
     }
 
     public static OperationException W(string key, string text, params Object[] args) {
-      OperationException error = AV.B(Q, key, text, args);
+      OperationException error = MessageLanguage.B(Q, key, text, args);
 
       return error;
     }

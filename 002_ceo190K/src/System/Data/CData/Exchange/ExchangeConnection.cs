@@ -42,7 +42,7 @@ namespace System.Data.CData.Exchange {
 
 		static ExchangeConnection() {
 			licenseManagerLock = new object();
-			AV.Y("en");
+			MessageLanguage.Y("en");
 		}
 		public ExchangeConnection() : this("") {}
 		~ExchangeConnection(){}
@@ -223,7 +223,7 @@ namespace System.Data.CData.Exchange {
 				// Built lazily on first use. A pooled entry's builder is reused, so connections
 				// sharing a string share the same settings object.
 				if (connString == null) {
-					CX cX = NN.I().I(k);
+					PoolEntry cX = ConnectionPool.I().I(k);
 					if (cX != null && cX.I != null) {
 						connString = (ExchangeConnectionStringBuilder) cX.I;
 						return connString;
@@ -311,7 +311,7 @@ namespace System.Data.CData.Exchange {
 		}
 
 		public static void RegisterFunction(global::EvdeFen.Sql.IFunction function) {
-			Yu.C(function);
+			ConnectionFunctions.C(function);
 		}
 		public new ExchangeTransaction BeginTransaction(IsolationLevel isolationLevel) {
 			// When transactions are unsupported, the transaction object is created without opening
@@ -328,7 +328,7 @@ namespace System.Data.CData.Exchange {
 					w.f();
 				}
 				catch (Exception ex) {
-					throw bEs.L(ex);
+					throw ProviderException.L(ex);
 				}
 				_transaction = new ExchangeTransaction(this, isolationLevel);
 			}
@@ -364,7 +364,7 @@ namespace System.Data.CData.Exchange {
 				}
 			}
 			catch (Exception ex) {
-				throw bEs.L(ex);
+				throw ProviderException.L(ex);
 			}
 		}
 	
@@ -384,7 +384,7 @@ namespace System.Data.CData.Exchange {
 			try {
 				// Properties are loaded here only when no pool entry exists for this exact
 				// connection string.
-				CX cX = NN.I().I(k);
+				PoolEntry cX = ConnectionPool.I().I(k);
 				if (cX == null) {
 					InitializeProperties();
 				}
@@ -401,7 +401,7 @@ namespace System.Data.CData.Exchange {
 				throw;
 			}
 			catch (Exception ex) {
-				throw bEs.L(ex);
+				throw ProviderException.L(ex);
 			}
 		}
 	
@@ -475,7 +475,7 @@ namespace System.Data.CData.Exchange {
 		}
 	
 		public override DataTable GetSchema() {
-			return GetSchema(dW.k);
+			return GetSchema(SchemaCollections.k);
 		}
 	
 		public override DataTable GetSchema(string collection) {
@@ -493,24 +493,24 @@ namespace System.Data.CData.Exchange {
 			}
 			catch (Exception ex)
 			{
-				throw bEs.L(ex);
+				throw ProviderException.L(ex);
 			}
 		}
 
 		public string Config(string config) {
-			VVF vvf = new VVF(config);
+			ConfigSetting vvf = new ConfigSetting(config);
 			return T(vvf);
 		}
 
 		public static void ClearPool(ExchangeConnection connection) {
 			if (connection != null) {
 				// A null connection is ignored. Pools are keyed by the raw connection string.
-				NN.I().ClearPool(connection.k);
+				ConnectionPool.I().ClearPool(connection.k);
 			}
 		}
 
 		public static void ClearAllPools() {
-			NN.I().ClearAll();
+			ConnectionPool.I().ClearAll();
 		}
 
 		public object Clone()
