@@ -67,13 +67,13 @@ namespace ceo190K {
 
 namespace ceo190K {
 	/// <summary>An OAuth parameter: its name (W), value (Q, set with E) and whether it goes with the request (u).</summary>
-	internal class gEz {
+	internal class OAuthParameter {
 		private readonly string name;
 		private string value;
 		private readonly bool request;
 
-		public gEz(string name, string value) : this(name, value, true) { }
-		public gEz(string name, string value, bool request) {
+		public OAuthParameter(string name, string value) : this(name, value, true) { }
+		public OAuthParameter(string name, string value, bool request) {
 			this.name = name;
 			this.value = value;
 			this.request = request;
@@ -85,7 +85,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>HMAC: j gives the key of a hash (hashed when longer than a block), K the MAC of data under it.</summary>
-	internal static class gEK {
+	internal static class HmacSha1 {
 		public static byte[] j(HashAlgorithm hash, byte[] key) {
 			return key.Length > 64 ? hash.ComputeHash(key) : key;
 		}
@@ -101,7 +101,7 @@ namespace ceo190K {
 	/// T the store (a PFX file or a system store name), m its type, r its password, V the subject
 	/// ("*" the first with a private key); j signs, p gives the signature. T() starts over.
 	/// </summary>
-	internal class gzt {
+	internal class RsaSha1Signer {
 		private string data = "";
 		private string store = "MY";
 		private string storeType = "USER";

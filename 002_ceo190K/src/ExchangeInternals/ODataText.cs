@@ -179,7 +179,7 @@ namespace ceo190K {
 	/// Finds the error a response body carries: the first of the message paths (a comma list) that
 	/// is in the JSON (/json/...) or XML body, with the code of the first code path present.
 	/// </summary>
-	internal static class gL {
+	internal static class ResponseErrors {
 		public static string l(string content, string format, string messagePrefix, string codePrefix, string messagePaths, string codePaths, string status) {
 			Dictionary<string, string> values = Values(content, format);
 			string message = First(values, messagePaths);
@@ -239,7 +239,7 @@ namespace ceo190K {
 	/// The OAuth settings of a request: the access token (and secret), the client (consumer) id and
 	/// secret, the OAuth version, and for a 1.0 signature the content type and body sent.
 	/// </summary>
-	internal class gEO {
+	internal class OAuthRequestSettings {
 		internal string version = "2.0";
 		internal string token = "";
 		internal string tokenSecret = "";
@@ -249,8 +249,8 @@ namespace ceo190K {
 		internal string body = "";
 
 		/// <summary>The OAuth settings of an input item.</summary>
-		public static gEO jk(OperationItem settings) {
-			gEO oauth = new gEO();
+		public static OAuthRequestSettings jk(OperationItem settings) {
+			OAuthRequestSettings oauth = new OAuthRequestSettings();
 			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
 			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
 			oauth.tokenSecret = AL.tN(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
@@ -260,7 +260,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The OAuth settings of an operation's input.</summary>
-		public static gEO js(OperationContext context) {
+		public static OAuthRequestSettings js(OperationContext context) {
 			return jk(context.qa());
 		}
 
@@ -280,14 +280,14 @@ namespace ceo190K {
 	/// Authorization value of a request: "Bearer token" for OAuth 2.0, an HMAC-SHA1 signed OAuth
 	/// header for 1.0 (over the method, the URL, its query and a form body).
 	/// </summary>
-	internal static class gEF {
+	internal static class OAuthSigner {
 		public static void I(OperationItem settings) {
 			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
 				settings.yc("oauthaccesstoken", settings.nX("token"));
 			}
 		}
 
-		public static string V(gEO oauth, string method, string url) {
+		public static string V(OAuthRequestSettings oauth, string method, string url) {
 			if (!oauth.version.StartsWith("1")) {
 				return "Bearer " + oauth.token;
 			}

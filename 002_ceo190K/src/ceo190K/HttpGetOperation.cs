@@ -28,8 +28,8 @@ namespace ceo190K {
 			string version = context.nU("version");
 			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
-				gEO oauth = gEO.js(context);
-				request.A("Authorization", gEF.V(oauth, "GET", request.sz()));
+				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
+				request.A("Authorization", OAuthSigner.V(oauth, "GET", request.sz()));
 			}
 
 			string localFile = context.nU("localfile");

@@ -140,14 +140,14 @@ namespace ceo190K {
 
 			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
-				gEO oauth = gEO.js(context);
+				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				oauth.Pw(contentType);
 				check = body.T() <= 0;
 				if (!check) {
 					oauth.Pt(client.p());
 				}
 
-				request.A("Authorization", gEF.V(oauth, method, request.sz()));
+				request.A("Authorization", OAuthSigner.V(oauth, method, request.sz()));
 			}
 
 			request.xi(contentType);

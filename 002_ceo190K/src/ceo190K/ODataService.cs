@@ -502,7 +502,7 @@ namespace ceo190K {
                         ODataResponseReader reader = new ODataResponseReader(dfv);
                         reader.yG(format);
                         string content = (string)contents.m(index);
-                        string error = gL.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
+                        string error = ResponseErrors.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
 
                         if(!AL.fM(error) && continueOnError) {
                             dfv.Ul("error_message",error);
@@ -784,13 +784,13 @@ namespace ceo190K {
                         if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
                             OperationItem settings = dfv.qJ();
                             AL.OW(dfv.qa(),settings,false);
-                            gEF.I(settings);
-                            gEO oauth = gEO.jk(settings);
+                            OAuthSigner.I(settings);
+                            OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
                             oauth.jN(dfv);
-                            request.A("Authorization",gEF.V(oauth,"POST",url));
+                            request.A("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
                                 bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
-                                string authorization = gEF.V(oauth,"GET",url);
+                                string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
                                     authorization = "b" + StringHelpers.V(authorization,1);
                                 }

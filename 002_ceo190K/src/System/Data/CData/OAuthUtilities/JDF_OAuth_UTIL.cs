@@ -111,10 +111,10 @@ namespace System.Data.CData.OAuthUtilities {
 			return m_Hashtable.u();
 		}
 		public string GetParamName(int index) {
-			return ((gEz)m_Hashtable.B(index)).W();
+			return ((OAuthParameter)m_Hashtable.B(index)).W();
 		}
 		public string GetParamValue(int index) {
-			return ((gEz)m_Hashtable.B(index)).Q();
+			return ((OAuthParameter)m_Hashtable.B(index)).Q();
 		}
 
 		public string GetLastResponse() {
@@ -309,7 +309,7 @@ namespace System.Data.CData.OAuthUtilities {
 			key = key.ToLower();
 			for(int i = 0; i < m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
 					return i;
 				}
@@ -321,7 +321,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private void AddParamIfMissing(string key, string value)
 		{
 			if( ContainsKeyValue(key, true) < 0 && !AL.fM(value) ) {
-				m_Hashtable.Add(new gEz(key,value));
+				m_Hashtable.Add(new OAuthParameter(key,value));
 			}
 		}
 
@@ -456,7 +456,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			for (i=0; i<m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				// Only parameters flagged by u() are signed, and realm is always left out. Values
 				// read from a response are stored with false as the third argument, so they never
 				// reach the base string.
@@ -540,7 +540,7 @@ namespace System.Data.CData.OAuthUtilities {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
-						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA1"), gEK.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA1"), HmacSha1.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -549,7 +549,7 @@ namespace System.Data.CData.OAuthUtilities {
 				else if(SignatureMethod == HMAC_SHA256) {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA-256"), gEK.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA-256"), HmacSha1.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -560,7 +560,7 @@ namespace System.Data.CData.OAuthUtilities {
 					// sent as the signature.
 					byte[] Signature = StrPrivateKey;
 					if (StrPrivateKey == null) {
-						gzt Signer = new gzt();
+						RsaSha1Signer Signer = new RsaSha1Signer();
 						Signer.B(GetSignatureBaseString(HttpMethod, URL));
 						Signer.H(0);
 						Signer.T();
@@ -598,7 +598,7 @@ namespace System.Data.CData.OAuthUtilities {
 			Finally build our authentication string */
 			for (int i=0; i<m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if(h.u())
 				{
 					sb.lq(h.W());
@@ -670,7 +670,7 @@ namespace System.Data.CData.OAuthUtilities {
 					if(!AL.tS(Type, "NULL")) {
 						String Key = JSObj.m();
 						String Value = JSObj.k();
-						m_Hashtable.Add(new gEz(Key,Value, false));
+						m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 					}
 					JSObj.W("/");
 				}
@@ -687,7 +687,7 @@ namespace System.Data.CData.OAuthUtilities {
 				for (int i = 0; i < XMLObjHandler.u(); i++) {
 					String Key = XMLObjHandler.x(i);
 					String Value = XMLObjHandler.S(i);
-					m_Hashtable.Add(new gEz(Key,Value, false));
+					m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 				}
 
 			//Plain old form encoded
@@ -718,11 +718,11 @@ namespace System.Data.CData.OAuthUtilities {
 							TokenKVPairs.Add("");
 						}
 					}
-					m_Hashtable.Add(new gEz((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
+					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
 				}//for
 			}
 			for (int i = 0; i < m_Hashtable.u(); i++) {
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if(!h.u()) {
 					String x = h.W().ToLower();
 					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
@@ -745,10 +745,10 @@ namespace System.Data.CData.OAuthUtilities {
 		public void AddOrUpdateParam(string key, string value) {
 			int index = ContainsKeyValue(key, true);
 			if (index >= 0) {
-				((gEz)m_Hashtable.B(index)).E(value);
+				((OAuthParameter)m_Hashtable.B(index)).E(value);
 			}
 			else {
-				m_Hashtable.Add(new gEz(key, value));
+				m_Hashtable.Add(new OAuthParameter(key, value));
 			}
 		}
 
@@ -894,7 +894,7 @@ namespace System.Data.CData.OAuthUtilities {
 				ODataList<string> alSkipList = new ODataList<string>();
 				for (int i=0; i<m_Hashtable.u(); i++)
 				{
-					gEz h = (gEz)m_Hashtable.B(i);
+					OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 					if(h.u())
 					{
 						string LHKey = EncodeParam(h.W(), OauthVersion);
@@ -1064,7 +1064,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 					for (int i=0; i<m_Hashtable.u(); i++)
 					{
-						gEz h = (gEz)m_Hashtable.B(i);
+						OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 						if(h.u())
 						{
 							authURL.lq(EncodeParam(h.W(), OauthVersion));
