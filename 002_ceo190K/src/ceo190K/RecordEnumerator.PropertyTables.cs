@@ -227,7 +227,7 @@ namespace ceo190K
             // ewy keeps the caller's casing. Lowercasing happens only on the local copy used for
             // matching.
             ewy = edition;
-            ewz = -12;
+            ewz = -RecordSize;
             // flag is stored as given and plays no part in choosing the table.
             T = flag;
 
