@@ -37,8 +37,7 @@ namespace ceo190K
 
         protected internal override String yq()
         {
-            String se = AL.tN(GetConnection().GetConnectionProperty("schema"), "ews").ToLower();
-            return se;
+            return AL.tN(GetConnection().GetConnectionProperty("schema"), "ews").ToLower();
         }
     }
 }

@@ -49,8 +49,7 @@ namespace ceo190K {
       mirorelEntity.lq("<output name='kind'     desc='The kind of item.' />");
       mirorelEntity.lq("</mirorel:info>");
 
-      string result = mirorelEntity.ToString();
-      return result;
+      return mirorelEntity.ToString();
     }
   }
   internal class GraphMoveMailProcedure : GraphJsonProcedure {
@@ -145,8 +144,7 @@ namespace ceo190K {
         mirorelEntity.lq("&");
       }
 
-      string result = mirorelEntity.ToString();
-      return result;
+      return mirorelEntity.ToString();
     }
 
     public void p(EvdeFen.Sql.SqlExpression expression) {
@@ -178,8 +176,7 @@ namespace ceo190K {
     }
 
     public string B() {
-      string result = GraphHelpers.V(graph) + m() + BuildStatementPath();
-      return result;
+      return GraphHelpers.V(graph) + m() + BuildStatementPath();
     }
 
     protected internal string m() {
@@ -287,8 +284,7 @@ namespace ceo190K {
         }
       }
 
-      string result = dju.ToLower() + "/" + recordId;
-      return result;
+      return dju.ToLower() + "/" + recordId;
     }
 
     protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
@@ -323,33 +319,28 @@ namespace ceo190K {
     }
 
     public string W() {
-      string result = hrefType;
-      return result;
+      return hrefType;
     }
 
     public string r() {
-      string result = tableKind;
-      return result;
+      return tableKind;
     }
 
     public bool S() {
-      bool result = useHref;
-      return result;
+      return useHref;
     }
 
     private string hrefType = "";
     private string tableKind = "";
     private bool useHref = false;
     public string[] j() {
-      string[] result = referencedColumns.Q();
-      return result;
+      return referencedColumns.Q();
     }
 
     private SimpleList<string> referencedColumns = new SimpleList<string>();
     private bool enabled = true;
     public bool A() {
-      bool result = enabled;
-      return result;
+      return enabled;
     }
 
   }
@@ -482,8 +473,7 @@ namespace ceo190K {
       return false;
     }
     public virtual bool m(EvdeFen.Sql.ComparisonType comparison) {
-      bool result = comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
-      return result;
+      return comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
     }
     private bool IsFilteredFor(string alias, string columnName) {
       ColumnCondition theColumn = dke.E(AL.tN(columnName, "").ToLower());
@@ -497,8 +487,7 @@ namespace ceo190K {
       return theResult;
     }
     public virtual SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
-      SimpleList<DependencyFilterDataAccess.TableDependency> result = null;
-      return result;
+      return null;
     }
 
     public sealed class TableDependency {
@@ -533,8 +522,7 @@ namespace ceo190K {
 
     public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
       this.statement = query.GetQuery().GetSelect();
-      EvdeFen.Sql.IResultSet result = base.ExecuteQuery(query, parameters, maxRows);
-      return result;
+      return base.ExecuteQuery(query, parameters, maxRows);
     }
     public override SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
       SimpleList<DependencyFilterDataAccess.TableDependency> result = new SimpleList<DependencyFilterDataAccess.TableDependency>();
@@ -569,8 +557,7 @@ namespace ceo190K {
       bool c1 = !dependencyAdded && AL.tH(column.GetExtraInfo("other:reflectvalue"), false);
       bool c2 = (queryStatement.GetColumns(column.GetColumnName(), column.GetColumnAlias()).Size() != 0);
       bool c3 = AL.tH(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
-      bool result = column != null && c1 && (c2 || c3) && gv;
-      return result;
+      return column != null && c1 && (c2 || c3) && gv;
     }
     public void Q(DependencyFilterDataAccess.TableDependency reference) {
       string[] theArray = {"UserId", "GroupId"};
@@ -613,8 +600,7 @@ namespace ceo190K {
     }
 
     public static OperationException K(string code, string message, params object[] args) {
-      OperationException result = MessageLanguage.B(dkf, code, message, args);
-      return result;
+      return MessageLanguage.B(dkf, code, message, args);
     }
     public static GraphResources dkf = new GraphResources();
   }
@@ -746,8 +732,7 @@ namespace ceo190K {
     }
 
     private bool HasSplitColumns(string tableName) {
-      bool result = m.ContainsKey(tableName);
-      return result;
+      return m.ContainsKey(tableName);
     }
     private void ApplyFilters(EvdeFen.Sql.SqlParser parser) {
       ColumnConditionModifier goi = new ColumnConditionModifier(O);
