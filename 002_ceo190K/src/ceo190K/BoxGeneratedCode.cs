@@ -298,8 +298,7 @@ namespace ceo190K {
             // A change element left with nothing inside, for example after a merge, is dropped
             // from the output text.
             str = AL.Oy(str, "<t:SetItemField></t:SetItemField>", "");
-            string result = str;
-            return result;
+            return str;
         }
         
         /// <summary>
@@ -308,8 +307,7 @@ namespace ceo190K {
         /// prefix.
         /// </summary>
         private string AddPrefix(string prefix, string elementName, string path) {
-            string s = path.Replace("/", "/" + prefix + ":");
-            return s;
+            return path.Replace("/", "/" + prefix + ":");
         }
 
         /// <summary>

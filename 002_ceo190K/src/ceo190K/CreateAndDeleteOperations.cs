@@ -183,18 +183,15 @@ namespace ceo190K {
 					}
 				}
 			}
-			string result = xml.ToString();
-			return result;
+			return xml.ToString();
 		}
 
 		private string PrefixPath( string prefix, string basePath, string path ) {
-			string result = prefix + ":" + path.Replace( "/", "/" + prefix + ":" );
-			return result;
+			return prefix + ":" + path.Replace( "/", "/" + prefix + ":" );
 		}
 
 		public string c() {
-			string info = this.GetInfo();
-			return info;
+			return this.GetInfo();
 		}
 
 		protected internal virtual string GetInfo() {
@@ -409,13 +406,11 @@ namespace ceo190K {
 					}
 				}
 			}
-			string result = xml.ToString();
-			return result;
+			return xml.ToString();
 		}
 
 		private string PrefixPath( string prefix, string basePath, string path ) {
-			string result = prefix + ":" + path.Replace( "/", "/" + prefix + ":" );
-			return result;
+			return prefix + ":" + path.Replace( "/", "/" + prefix + ":" );
 		}
 
 		/// <summary>
@@ -463,8 +458,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			string info = GetInfo();
-			return info;
+			return GetInfo();
 		}
 
 		protected internal virtual string GetInfo() {
@@ -570,8 +564,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			string info = GetInfo();
-			return info;
+			return GetInfo();
 		}
 
 		protected internal virtual string GetInfo() {

@@ -210,8 +210,7 @@ namespace ceo190K  {
 				throw new OperationException("", "Error parsing date values.");
 			}
 			view = AL.mb(format, new String[] {maxEntriesAttribute, startValue, endValue});
-			String result = view;
-			return result;
+			return view;
 		}
 		
 		/// <summary>
@@ -233,8 +232,7 @@ namespace ceo190K  {
 		}
 		
 		public string c() {
-			String info = B();
-			return info;
+			return B();
 		}
 		
 		protected internal virtual string B() {

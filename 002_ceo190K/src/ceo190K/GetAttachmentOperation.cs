@@ -188,13 +188,11 @@ namespace ceo190K  {
 			else {
 				bodyType = "Text";
 			}
-			String result = bodyType;
-			return result;
+			return bodyType;
 		}
 		
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

@@ -116,8 +116,7 @@ namespace ceo190K  {
 		}
 		
 		public string c() {
-			string info = p();
-			return info;
+			return p();
 		}
 		
 		protected internal virtual string p() {

@@ -136,8 +136,7 @@ namespace ceo190K
 
         public string c()
         {
-            string a = p();
-            return a;
+            return p();
         }
 
         /// <summary>

@@ -132,8 +132,7 @@ namespace ceo190K {
     private static string itemBase = "/Envelope/Body/SendItemResponse/ResponseMessages/SendItemResponseMessage";
     #endregion
     public string c() {
-      string rstream = MIROREL();
-      return rstream;
+      return MIROREL();
     }
 
     /// <summary>

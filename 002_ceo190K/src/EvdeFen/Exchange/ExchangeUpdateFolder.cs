@@ -191,29 +191,25 @@ namespace ceo190K {
         }
         x++;
       }
-      string ret = sb.ToString();
-      return ret;
+      return sb.ToString();
     }
     /// <summary>
     /// The prefix goes on every step, so paths must be given without their own prefixes; the tag
     /// argument is not used.
     /// </summary>
     private string AddNamespacePrefix(string prefix, string tag, string xpath) {
-      string ret = xpath.Replace("/", "/" + prefix + ":");
-      return ret;
+      return xpath.Replace("/", "/" + prefix + ":");
     }
     /// <summary>
     /// Every update overwrites whatever the server holds, whatever the folder name.
     /// </summary>
     private string ConflictResolution(string folderName) {
-      string ret = "ConflictResolution=\"AlwaysOverwrite\"";
-      return ret;
+      return "ConflictResolution=\"AlwaysOverwrite\"";
     }
     #endregion
 
     public string c() {
-      string rstream = MIROREL();
-      return rstream;
+      return MIROREL();
     }
 
     /// <summary>
