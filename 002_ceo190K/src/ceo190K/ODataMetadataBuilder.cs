@@ -785,8 +785,7 @@ namespace ceo190K {
         /// Href segments are mapped back to their table names. Other names pass through unchanged.
         /// </summary>
         private string ResolveTableName(string name) {
-            string result = hrefTableNames.ContainsKey(name) ? hrefTableNames.E(name) : name;
-            return result;
+            return hrefTableNames.ContainsKey(name) ? hrefTableNames.E(name) : name;
         }
 
         protected internal virtual void WriteColumn(ODataColumn column) {
@@ -902,13 +901,11 @@ namespace ceo190K {
 
         private string Describe(string description) {
             // Descriptions are left null unless NullDescriptions is set to false.
-            string result = ddd.eP("NullDescriptions", true) ? null : description;
-            return result;
+            return ddd.eP("NullDescriptions", true) ? null : description;
         }
 
         public string c() {
-            string result = "";
-            return result;
+            return "";
         }
 
         protected internal string linkedColumnPrefix = "Linked";

@@ -7,12 +7,10 @@ namespace ceo190K {
 			this.C.L(true);
 		}
 		public EdmModel m() {
-			EdmModel result = this.C != null ? this.C.gX() : null;
-			return result;
+			return this.C != null ? this.C.gX() : null;
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

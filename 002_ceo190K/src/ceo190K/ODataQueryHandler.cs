@@ -455,8 +455,7 @@ namespace ceo190K {
                 return false;
         }
         public String c() {
-            String h = "";
-            return h;
+            return "";
         }
         private static void SetParentIds(ColumnInfo[] columns, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
@@ -573,8 +572,7 @@ namespace ceo190K {
             }
             if (result.D("|") == -1)
                 result.B(0, 11, "");
-            String resolved = result.ToString();
-            return resolved;
+            return result.ToString();
         }
         private static String ResolveUrl(String baseUrl, String link) {
             if (!(link.ToLower().StartsWith("http")) && baseUrl != null) {

@@ -383,8 +383,7 @@ namespace ceo190K
                 }
             }
 
-            string result = select.ToString();
-            return result;
+            return select.ToString();
         }
 
         /// <summary>
@@ -675,8 +674,7 @@ namespace ceo190K
                 }
             }
 
-            string result = orderBy.ToString();
-            return result;
+            return orderBy.ToString();
         }
 
         /// <summary>
@@ -1409,8 +1407,7 @@ namespace ceo190K
 
         protected internal virtual bool tO(SqlExpression left, ComparisonType op, SqlExpression right)
         {
-            bool handled = false;
-            return handled;
+            return false;
         }
 
         /// <summary>
@@ -1759,8 +1756,7 @@ namespace ceo190K
 
         private string FormatFunction(SqlFormulaColumn formula)
         {
-            string text = this.AppendFunction(new TextBuilder(), formula);
-            return text;
+            return this.AppendFunction(new TextBuilder(), formula);
         }
 
         /// <summary>
@@ -1810,8 +1806,7 @@ namespace ceo190K
             }
 
             builder.lq(")");
-            string text = builder.ToString();
-            return text;
+            return builder.ToString();
         }
 
         private void AppendFunctionArgument(SqlExpression argument, string parameterType, TextBuilder builder)
@@ -1864,8 +1859,7 @@ namespace ceo190K
                 name = "countdistinct";
             }
 
-            string result = name.ToLower();
-            return result;
+            return name.ToLower();
         }
 
         /// <summary>
@@ -2183,8 +2177,7 @@ namespace ceo190K
 
         protected internal virtual string K(string value, string dataType, string enumType)
         {
-            string formatted = ODataLiterals.T(dataType, value, this.odataVersion, enumType, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.X, false, this.dff);
-            return formatted;
+            return ODataLiterals.T(dataType, value, this.odataVersion, enumType, this.dfd, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.X, false, this.dff);
         }
 
         private bool IsPseudoColumn(string columnName)
@@ -2278,8 +2271,7 @@ namespace ceo190K
                 }
             }
 
-            string result = path.Replace('.', '/');
-            return result;
+            return path.Replace('.', '/');
         }
 
         /// <summary>
@@ -2357,8 +2349,7 @@ namespace ceo190K
                 right = this.DescribeOperand(formula.GetParameters().Get(2), "edm.double");
             }
 
-            string type = this.GetArithmeticType(left, op, right);
-            return type;
+            return this.GetArithmeticType(left, op, right);
         }
 
         /// <summary>
@@ -2643,8 +2634,7 @@ namespace ceo190K
         {
             public bool HasNoTransformations()
             {
-                bool empty = this.Compute == null && this.Filter == null && this.GroupBy == null && this.Having == null;
-                return empty;
+                return this.Compute == null && this.Filter == null && this.GroupBy == null && this.Having == null;
             }
 
             public string Aggregate = null;
@@ -2750,8 +2740,7 @@ namespace ceo190K
                     keyPath.lq(")");
                 }
 
-                string result = keyPath.ToString();
-                return result;
+                return keyPath.ToString();
             }
 
             public int KeyColumnCount = 0;

@@ -356,8 +356,7 @@ namespace ceo190K {
         /// Always returns false.
         /// </summary>
         public bool ga() {
-            bool result = false;
-            return result;
+            return false;
         }
         public void gM() {
             this.gg();
@@ -799,15 +798,13 @@ namespace ceo190K {
                     text = translated;
                 }
             }
-            string result = text;
-            return result;
+            return text;
         }
         /// <summary>
         /// Builds an error through MessageLanguage.B using this class's translations.
         /// </summary>
         public static OperationException CreateError(string code, string message, params object[] args) {
-            OperationException result = MessageLanguage.B(Instance, code, message, args);
-            return result;
+            return MessageLanguage.B(Instance, code, message, args);
         }
         public static ODataResources Instance = new ODataResources();
     }
@@ -863,8 +860,7 @@ namespace ceo190K {
             base.g(name);
         }
         public bool x() {
-            bool result = reachedObjectEnd;
-            return result;
+            return reachedObjectEnd;
         }
     }
 }

@@ -133,8 +133,7 @@ namespace ceo190K {
                     }
                 }
                 public virtual EdmModel gX() {
-                    EdmModel result = metadata;
-                    return result;
+                    return metadata;
                 }
                 public virtual void x() {
                     metadata = null;

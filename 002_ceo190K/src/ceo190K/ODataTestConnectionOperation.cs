@@ -26,8 +26,7 @@ namespace ceo190K {
 			info.lq("<input name='*'               desc='All inputs are available.' />");
 			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");
 			info.lq("</mirorel:info>");
-			string rsbinfo = info.ToString();
-			return rsbinfo;
+			return info.ToString();
 		}
 		public virtual void Ut(OperationItem response) {
 			bool check = response.ns("href") != 0 || m;

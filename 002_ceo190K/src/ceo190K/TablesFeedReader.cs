@@ -192,8 +192,7 @@ namespace ceo190K {
 			} else {
 				p = contentBuffer.ToString();
 			}
-			string result = p;
-			return result;
+			return p;
 		}
 
 		/// <summary>
@@ -201,8 +200,7 @@ namespace ceo190K {
 		/// </summary>
 		/// <returns></returns>
 		public string o() {
-			string p = contentBuffer.ToString();
-			return p;
+			return contentBuffer.ToString();
 		}
 
 		/// <summary>
@@ -233,8 +231,7 @@ namespace ceo190K {
 		/// </summary>
 		/// <returns></returns>
 		public bool ga() {
-			bool p = feedState == 1;
-			return p;
+			return feedState == 1;
 		}
 
 		/// <summary>
@@ -331,8 +328,7 @@ namespace ceo190K {
 		/// </summary>
 		/// <returns></returns>
 		public bool u() {
-			bool p = !(documentKind == 0);
-			return p;
+			return !(documentKind == 0);
 		}
 
 		/// <summary>
@@ -738,8 +734,7 @@ namespace ceo190K {
 					sorted.Add(entity);
 				}
 			}
-			ODataList<FeedTableEntry> result = sorted;
-			return result;
+			return sorted;
 		}
 
 		/// <summary>  

@@ -7,8 +7,7 @@ namespace ceo190K {
 			this.C.f(context.nU("sourceid"), context.nU("destinationid"), context.nU("destinationentityset"));
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

@@ -82,8 +82,7 @@ namespace ceo190K {
 			context.ci((IOperation)new Vjj(), w, (IItemSink)this);
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 		public void Ut(OperationItem response) {
 			dcy.qP();

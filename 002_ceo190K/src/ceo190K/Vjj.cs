@@ -7,8 +7,7 @@ namespace ceo190K {
 			this.C.m(context.nU("sourceid"), context.nU("destinationid"));
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

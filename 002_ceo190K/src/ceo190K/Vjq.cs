@@ -7,8 +7,7 @@ namespace ceo190K {
 			this.C.L(true);
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

@@ -7,8 +7,7 @@ namespace ceo190K {
 			this.C.S();
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }
