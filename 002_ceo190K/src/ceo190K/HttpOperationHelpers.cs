@@ -75,8 +75,7 @@ namespace ceo190K {
 			}
 		}
 		public static string x(string content) {
-			string guid = AL.fN(AL.QM(Encoding.ASCII.GetBytes(content)));
-			return guid;
+			return AL.fN(AL.QM(Encoding.ASCII.GetBytes(content)));
 		}
 		public static HttpRequestSettings r(OperationContext context) {
 			OperationItem settings = context.qa();
@@ -87,8 +86,7 @@ namespace ceo190K {
 				settings.nR(context.qa());
 			}
 
-			HttpRequestSettings request = new HttpRequestSettings(settings);
-			return request;
+			return new HttpRequestSettings(settings);
 		}
 		static HttpOperationHelpers() {
 			dfq = "<output name=statuscode     desc='The HTTP status code returned from the request.' /><output name=content        desc='The content of the HTTP response.' /><output name=cookie:*       desc='The cookies returned with the response.' /><output name=allcookies     desc='All of the cookies from the response, returned as a single string.' /><output name=header:*       desc='The headers returned with the response.' />";

@@ -123,20 +123,17 @@ namespace ceo190K {
 
 		public EvdeFen.Sql.IQueryEvaluationResult CanExecute(EvdeFen.Sql.SQLQuery query)
 		{
-			EvdeFen.Sql.IQueryEvaluationResult result = new CompleteEvaluationResult(query);
-			return result;
+			return new CompleteEvaluationResult(query);
 		}
 
 		public EvdeFen.Sql.IDataConnection GetConnection()
 		{
-			EvdeFen.Sql.IDataConnection result = this.dataConnection;
-			return result;
+			return this.dataConnection;
 		}
 
 		public override EvdeFen.Sql.DbOption GetDbOption()
 		{
-			EvdeFen.Sql.DbOption result = this.dataConnection.bZ();
-			return result;
+			return this.dataConnection.bZ();
 		}
 
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
@@ -302,8 +299,7 @@ namespace ceo190K {
 				}
 			}
 
-			EvdeFen.Sql.ColumnInfo[] columns = metadata.A();
-			return columns;
+			return metadata.A();
 		}
 
 		public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows)
@@ -337,8 +333,7 @@ namespace ceo190K {
 			condition = PK.T(maxRows);
 			if (condition)
 			{
-				MetadataResultSet emptyResult = new MetadataResultSet(new SimpleList<OperationItem>(), select, this.dataConnection, null);
-				return emptyResult;
+				return new MetadataResultSet(new SimpleList<OperationItem>(), select, this.dataConnection, null);
 			}
 			string columnName = null;
 			string tableName = null;
@@ -658,8 +653,7 @@ namespace ceo190K {
 
 			// Rows is null when the criteria ruled everything out or the table name matched no
 			// branch; either way the caller gets an empty result, not an error.
-			MetadataResultSet result = new MetadataResultSet(rows ?? new SimpleList<OperationItem>(), select, this.dataConnection, null);
-			return result;
+			return new MetadataResultSet(rows ?? new SimpleList<OperationItem>(), select, this.dataConnection, null);
 		}
 
 		private SimpleList<OperationItem> GetCatalogRows(SimpleList<ExtraColumn> extraColumns)
@@ -693,8 +687,7 @@ namespace ceo190K {
 					rows.Add(row);
 				}
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetSchemaRows(string catalogName)
@@ -721,8 +714,7 @@ namespace ceo190K {
 					rows.Add(row);
 				}
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, SimpleList<ExtraColumn> extraColumns)
@@ -783,8 +775,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetIdentityRows()
@@ -927,8 +918,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetIndexRows(string catalog, string schema, string table)
@@ -962,8 +952,7 @@ namespace ceo190K {
 				row.yh("Ordinal_Position", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetViewRows(string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
@@ -1000,8 +989,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
@@ -1079,8 +1067,7 @@ namespace ceo190K {
 				OperationItem row = new PublishedItem(new ItemView("", new PositionalRow(false, tablesViewsColumnIndex, values, null)), true);
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetColumnRows(string catalog, string schema, string table, string column, int mode, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
@@ -1257,8 +1244,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetKeyColumnRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
@@ -1266,16 +1252,14 @@ namespace ceo190K {
 			bool condition = keyType == 4;
 			if (condition)
 			{
-				SimpleList<OperationItem> result = this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
-				return result;
+				return this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns);
 			}
 			else
 			{
 				condition = keyType == 3;
 				if (condition)
 				{
-					SimpleList<OperationItem> result = this.GetPrimaryKeyRows(catalog, schema, table);
-					return result;
+					return this.GetPrimaryKeyRows(catalog, schema, table);
 				}
 				else
 				{
@@ -1301,8 +1285,7 @@ namespace ceo190K {
 					keyColumns.E(info);
 				}
 			}
-			SimpleList<OperationItem> result = ToPrimaryKeyRows(keyColumns.A());
-			return result;
+			return ToPrimaryKeyRows(keyColumns.A());
 		}
 
 		private SimpleList<OperationItem> GetForeignKeyRows(string catalog, string schema, string table, string column, int keyType, bool includePseudoColumns, SimpleList<ExtraColumn> extraColumns)
@@ -1369,8 +1352,7 @@ namespace ceo190K {
 				row.yh("ProcedureType", info.GetProcedureType());
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
@@ -1421,8 +1403,7 @@ namespace ceo190K {
 				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetQueryStatsRows(string connectionId, string id)
@@ -1433,8 +1414,7 @@ namespace ceo190K {
 			{
 				rows.Add(ToQueryStatsRow(entry));
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> GetSyncStatusRows(string query)
@@ -1483,8 +1463,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private static OperationItem ToQueryStatsRow(QueryStat stats)
@@ -1497,8 +1476,7 @@ namespace ceo190K {
 			// A missing start time is written as null.
 			row.yh("StartTime", stats.A == null ? null : stats.A.yj("yyyy-MM-dd HH:mm:ss"));
 			row.yh("AffectedRows", string.Concat(stats.bgj));
-			OperationItem result = row;
-			return result;
+			return row;
 		}
 
 		private TableColumns GetCatalogsMetadata()
@@ -1522,8 +1500,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			TableColumns result = new TableColumns(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSchemasMetadata()
@@ -1539,8 +1516,7 @@ namespace ceo190K {
 					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesViewsMetadata()
@@ -1580,8 +1556,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			TableColumns result = new TableColumns(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesMetadata()
@@ -1611,8 +1586,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			TableColumns result = new TableColumns(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewsMetadata()
@@ -1641,8 +1615,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			TableColumns result = new TableColumns(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetInformationMetadata()
@@ -1666,8 +1639,7 @@ namespace ceo190K {
 					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTableColumnsMetadata()
@@ -1682,8 +1654,7 @@ namespace ceo190K {
 					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
 				}
 			}
-			TableColumns result = new TableColumns(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewColumnsMetadata()
@@ -1698,8 +1669,7 @@ namespace ceo190K {
 					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
 				}
 			}
-			TableColumns result = new TableColumns(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private static void AddColumnsMetadata(SimpleList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
@@ -1753,8 +1723,7 @@ namespace ceo190K {
 					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetIndexesMetadata()
@@ -1778,8 +1747,7 @@ namespace ceo190K {
 					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProceduresMetadata()
@@ -1798,8 +1766,7 @@ namespace ceo190K {
 					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProcedureParametersMetadata()
@@ -1828,8 +1795,7 @@ namespace ceo190K {
 					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetKeyColumnsMetadata()
@@ -1855,8 +1821,7 @@ namespace ceo190K {
 					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetForeignKeysMetadata()
@@ -1882,8 +1847,7 @@ namespace ceo190K {
 					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetConnectionPropsMetadata()
@@ -1907,8 +1871,7 @@ namespace ceo190K {
 					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSqlInfoMetadata()
@@ -1924,8 +1887,7 @@ namespace ceo190K {
 					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetQueryStatsMetadata()
@@ -1945,8 +1907,7 @@ namespace ceo190K {
 					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSyncStatusMetadata()
@@ -1971,8 +1932,7 @@ namespace ceo190K {
 				}
 			}
 
-			TableColumns result = new TableColumns(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetOptionsMetadata()
@@ -1988,8 +1948,7 @@ namespace ceo190K {
 					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			TableColumns result = new TableColumns(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
-			return result;
+			return new TableColumns(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		/// <summary>
@@ -2019,8 +1978,7 @@ namespace ceo190K {
 			catch (System.Exception)
 			{
 			}
-			string result = keyColumn;
-			return result;
+			return keyColumn;
 		}
 
 		/// <summary>
@@ -2034,8 +1992,7 @@ namespace ceo190K {
 			bool condition = values == null;
 			if (condition)
 			{
-				SimpleList<ExtraColumn> empty = new SimpleList<ExtraColumn>();
-				return empty;
+				return new SimpleList<ExtraColumn>();
 			}
 			else
 			{
@@ -2094,8 +2051,7 @@ namespace ceo190K {
 				row.yh("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private static SimpleList<OperationItem> ToPrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] columns)
@@ -2118,8 +2074,7 @@ namespace ceo190K {
 				}
 				rows.Add(row);
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		/// <summary>
@@ -2156,8 +2111,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			SimpleList<OperationItem> result = filtered;
-			return result;
+			return filtered;
 		}
 
 		private SimpleList<OperationItem> GetSqlInfoRows(EvdeFen.Sql.SqlConditionNode criteria, ExchangeDataConnection connection)
@@ -2174,8 +2128,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						SimpleList<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
-						return filtered;
+						return FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 					}
 					catch (System.Exception ex)
 					{
@@ -2199,8 +2152,7 @@ namespace ceo190K {
 				{
 					try
 					{
-						SimpleList<OperationItem> filtered = FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
-						return filtered;
+						return FilterRows(comparison.GetResolvedLeftName(), comparison.GetOperatorAsString(), comparison.GetRight().Evaluate().GetValueAsString(null), rows);
 					}
 					catch (System.Exception ex)
 					{
@@ -2227,8 +2179,7 @@ namespace ceo190K {
 			row.yh("DataSyncVersion", ProviderInfo.T("DataSyncVersion"));
 			row.yh("DataSyncCategory", ProviderInfo.T("DataSyncCategory"));
 			rows.Add(row);
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private SimpleList<OperationItem> BuildSqlInfoRows(ExchangeDataConnection connection)
@@ -2344,8 +2295,7 @@ namespace ceo190K {
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
 			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		private static SimpleList<OperationItem> BuildOptionRows()
@@ -2391,8 +2341,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			SimpleList<OperationItem> result = rows;
-			return result;
+			return rows;
 		}
 
 		/// <summary>
@@ -2418,8 +2367,7 @@ namespace ceo190K {
 					break;
 				}
 			}
-			bool result = supported;
-			return result;
+			return supported;
 		}
 
 		/// <summary>
@@ -2431,8 +2379,7 @@ namespace ceo190K {
 			bool condition = AL.fM(functions);
 			if (condition)
 			{
-				string defaults = "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
-				return defaults;
+				return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
 			}
 			else
 			{
@@ -2448,8 +2395,7 @@ namespace ceo190K {
 					}
 					joined.lq(name.ToUpper());
 				}
-				string result = joined.ToString();
-				return result;
+				return joined.ToString();
 			}
 		}
 
@@ -2458,8 +2404,7 @@ namespace ceo190K {
 			bool condition = AL.fM(functions);
 			if (condition)
 			{
-				string defaults = "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
-				return defaults;
+				return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
 			}
 			else
 			{
@@ -2475,8 +2420,7 @@ namespace ceo190K {
 					}
 					joined.lq(name.ToUpper());
 				}
-				string result = joined.ToString();
-				return result;
+				return joined.ToString();
 			}
 		}
 
@@ -2485,8 +2429,7 @@ namespace ceo190K {
 			bool condition = AL.fM(functions);
 			if (condition)
 			{
-				string defaults = "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
-				return defaults;
+				return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
 			}
 			else
 			{
@@ -2502,8 +2445,7 @@ namespace ceo190K {
 					}
 					joined.lq(name.ToUpper());
 				}
-				string result = joined.ToString();
-				return result;
+				return joined.ToString();
 			}
 		}
 
@@ -2512,8 +2454,7 @@ namespace ceo190K {
 			OperationItem row = OY.G();
 			row.yh("NAME", name);
 			row.yh("VALUE", value);
-			OperationItem result = row;
-			return result;
+			return row;
 		}
 
 		private static OperationItem OptionRow(string name, string value)
@@ -2521,20 +2462,17 @@ namespace ceo190K {
 			OperationItem row = OY.G();
 			row.yh("Name", name);
 			row.yh("Value", value);
-			OperationItem result = row;
-			return result;
+			return row;
 		}
 
 		private bool IsSupported(string capability)
 		{
-			bool supported = this.dataConnection.IV(capability);
-			return supported;
+			return this.dataConnection.IV(capability);
 		}
 
 		private static string GetSqlCapabilities()
 		{
-			string result = ProviderInfo.I();
-			return result;
+			return ProviderInfo.I();
 		}
 
 		/// <summary>
@@ -2558,14 +2496,12 @@ namespace ceo190K {
 			{
 				defaultValue = true;
 			}
-			string result = AL.tH(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
-			return result;
+			return AL.tH(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
 		}
 
 		private static string[] GetSupportedOperators()
 		{
-			string[] result = ProviderInfo.C();
-			return result;
+			return ProviderInfo.C();
 		}
 
 		private static SimpleList<ExtraColumn> MergeTablesViewsColumns()
@@ -2581,8 +2517,7 @@ namespace ceo190K {
 			{
 				merged.Add(extraColumn);
 			}
-			SimpleList<ExtraColumn> result = merged;
-			return result;
+			return merged;
 		}
 
 		/// <summary>
@@ -2682,8 +2617,7 @@ namespace ceo190K {
 
 		private string GetCriteriaValue(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters)
 		{
-			string result = this.GetCriteriaValue(statement, name, parameters, false);
-			return result;
+			return this.GetCriteriaValue(statement, name, parameters, false);
 		}
 
 		/// <summary>

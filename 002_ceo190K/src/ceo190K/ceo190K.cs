@@ -33,12 +33,10 @@ namespace ceo190K {
       private byte[] GetDefaultManifest() {
          // The blank line ends the main manifest section.
          String text = "Manifest-Version: 1.0\n\n";
-         byte[] bytes = VVr.Vb(text);
-         return bytes;
+         return VVr.Vb(text);
       }
       public String G() {
-         String value = this.manifest;
-         return value;
+         return this.manifest;
       }
       public void T(String value) {
          // Changing the manifest is refused while chh is 2.
