@@ -79,7 +79,7 @@ namespace ceo190K {
 				}
 			}
 
-			context.ci((IOperation)new Vjj(), w, (IItemSink)this);
+			context.ci((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
 		}
 		public string c() {
 			return "";

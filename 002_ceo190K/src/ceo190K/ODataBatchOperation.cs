@@ -1,10 +1,10 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjj : ODataOperationBase, IOperation {
+	internal class ODataBatchOperation : ODataOperationBase, IOperation {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.nU("sourceid"), context.nU("destinationid"));
+			this.C.S();
 		}
 		public string c() {
 			return "";

@@ -1,6 +1,6 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjL : ODataOperationBase, IOperation {
+	internal class ODataDeleteOperation : ODataOperationBase, IOperation {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);

@@ -1,10 +1,10 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjY : ODataOperationBase, IOperation {
+	internal class ODataInvokeOperation : ODataOperationBase, IOperation {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.f(context.nU("sourceid"), context.nU("destinationid"), context.nU("destinationentityset"));
+			this.C.f(context.nU("url"));
 		}
 		public string c() {
 			return "";

@@ -1,10 +1,10 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class VjO : ODataOperationBase, IOperation {
+	internal class ODataInsertOperation : ODataOperationBase, IOperation {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.B(context.nU("sourceid"), context.nU("destinationentityset"));
+			this.C.D(context.nU(""));
 		}
 		public string c() {
 			return "";
