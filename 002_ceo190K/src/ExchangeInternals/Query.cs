@@ -8,7 +8,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A text slot filled by a helper: Ut reads it.</summary>
-	internal class Xu : Xs {
+	internal class TextSlot : ComparisonOperand {
 		internal string value = "";
 
 		public string Ut() {
@@ -41,7 +41,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class TableColumns : KListing<ColumnInfo>, CN<ColumnInfo> {
+	internal class TableColumns : KListing<ColumnInfo>, IColumnListing<ColumnInfo> {
 		public TableColumns() : base(null) { }
 
 		public TableColumns(ColumnInfo[] columns) : base(columns) { }
@@ -92,7 +92,7 @@ namespace ceo190K {
 		/// column may stand on either side; an IN list gives its values joined by "||". False when
 		/// the criteria does not compare a column with values.
 		/// </summary>
-		public static bool l(SqlCriteria criteria, Xu column, Xu value, TableColumns cache, ComparisonType comparison, string dateFormat) {
+		public static bool l(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
 			SqlExpression left = criteria.GetLeft();
 			SqlExpression right = criteria.GetRight();
 			if (!(left is SqlColumn) && right is SqlColumn) {

@@ -17,7 +17,7 @@ namespace ceo190K {
 	/// One side of a comparison as the translator reads it: its kind (D), its text (C: a column's service
 	/// name or a literal's value, null for NULL), its column (T) and, for an IN list, its values (l).
 	/// </summary>
-	internal class Xs {
+	internal class ComparisonOperand {
 		public QueryHelpers.Gl D;
 		public string C;
 		public ColumnInfo T;
@@ -29,7 +29,7 @@ namespace ceo190K {
 		internal enum Gl { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 
 		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
-		public static Xs Z(SqlValueExpression expression, Xs operand) {
+		public static ComparisonOperand Z(SqlValueExpression expression, ComparisonOperand operand) {
 			SqlValue value = expression.GetValue();
 			operand.D = Kind(value);
 			operand.C = value.IsNull() ? null : value.GetValueAsString();
@@ -37,7 +37,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
-		public static Xs Tm(SqlExpressionList list, Xs operand) {
+		public static ComparisonOperand Tm(SqlExpressionList list, ComparisonOperand operand) {
 			operand.l = new SimpleList<string>();
 			operand.D = Gl.STRING_CONSTANT;
 			operand.C = "";
@@ -85,19 +85,19 @@ namespace ceo190K {
 	}
 
 	/// <summary>A column listing asked whether it holds a column (H).</summary>
-	internal interface CN<T> {
+	internal interface IColumnListing<T> {
 		bool H(string name);
 	}
 
 	/// <summary>Coded errors of the OData layer, from a format and its arguments.</summary>
-	internal static class gEV {
+	internal static class ODataErrors {
 		public static OperationException V(string code, string message, object[] arguments) {
 			return OperationErrors.j(code, message, arguments);
 		}
 	}
 
 	/// <summary>Defaults of the OData layer: the aggregate functions a $apply takes.</summary>
-	internal static class Vtd {
+	internal static class ODataDefaults {
 		public static string[] dcu = new string[] { "countdistinct", "average", "sum", "min", "max", "$count" };
 
 		/// <summary>

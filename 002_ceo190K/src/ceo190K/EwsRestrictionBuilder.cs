@@ -366,8 +366,8 @@ namespace ceo190K
 					}
 					else
 					{
-						Xu xu = new Xu();
-						Xu xu2 = new Xu();
+						TextSlot xu = new TextSlot();
+						TextSlot xu2 = new TextSlot();
 						if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 						{
 							result = false;
@@ -512,8 +512,8 @@ namespace ceo190K
 				}
 				else
 				{
-					Xu xu = new Xu();
-					Xu xu2 = new Xu();
+					TextSlot xu = new TextSlot();
+					TextSlot xu2 = new TextSlot();
 					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
@@ -747,8 +747,8 @@ namespace ceo190K
 				}
 				else
 				{
-					Xu xu = new Xu();
-					Xu xu2 = new Xu();
+					TextSlot xu = new TextSlot();
+					TextSlot xu2 = new TextSlot();
 					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;

@@ -40,8 +40,8 @@ namespace ceo190K {
             ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
             ddq.Y(QueryHelpers.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
             ddq.j(W() + "");
-            ddq.m(Vtd.K(ddd, X));
-            ddq.B(Vtd.G(ddd, X));
+            ddq.m(ODataDefaults.K(ddd, X));
+            ddq.B(ODataDefaults.G(ddd, X));
             w.yh("useidurl", "" + dda);
             string kind = "Collection";
             bool parentIsSingle = false;

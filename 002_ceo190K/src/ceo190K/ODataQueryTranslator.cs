@@ -393,7 +393,7 @@ namespace ceo190K
         protected internal virtual void G(SqlQueryStatement statement, SqlGeneralColumn column, SimpleList<string> selected, SimpleList<string> unselected, TextBuilder select)
         {
             SqlTable table = statement.GetResolvedTable(column.GetTableName());
-            if (!((CN<ColumnInfo>)this.C).H(column.GetColumnName()))
+            if (!((IColumnListing<ColumnInfo>)this.C).H(column.GetColumnName()))
             {
                 return;
             }
@@ -963,7 +963,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlValueExpression)
                     {
-                        leftOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (Xs)new eM());
+                        leftOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new eM());
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
@@ -983,7 +983,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlValueExpression)
                     {
-                        rightOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (Xs)new eM());
+                        rightOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new eM());
                     }
                     else if (criteria.GetRight() is SqlFormulaColumn)
                     {
@@ -998,7 +998,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
                     {
-                        rightOperand = (eM)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (Xs)new eM());
+                        rightOperand = (eM)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new eM());
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
@@ -1664,7 +1664,7 @@ namespace ceo190K
             string result = null;
             if (expression is SqlGeneralColumn)
             {
-                if (((CN<ColumnInfo>)columns).H(((SqlGeneralColumn)expression).GetColumnName()))
+                if (((IColumnListing<ColumnInfo>)columns).H(((SqlGeneralColumn)expression).GetColumnName()))
                 {
                     string path = GetColumnPath((SqlGeneralColumn)expression, columns, navigationPath);
                     if (path == null)
@@ -1774,7 +1774,7 @@ namespace ceo190K
                 object[] arguments = new object[2];
                 arguments[0] = formula.GetColumnName();
                 arguments[1] = parameterTypes.Length;
-                throw gEV.V(code, message, arguments);
+                throw ODataErrors.V(code, message, arguments);
             }
 
             builder.lq((!functionName.Equals("expr") ? functionName : "")).lq("(");
@@ -1925,7 +1925,7 @@ namespace ceo190K
                 string message = "The function {0} is not a recognized OData function.";
                 object[] arguments = new object[1];
                 arguments[0] = name;
-                throw gEV.V(code, message, arguments);
+                throw ODataErrors.V(code, message, arguments);
             }
 
             string result;
@@ -2183,7 +2183,7 @@ namespace ceo190K
         private bool IsPseudoColumn(string columnName)
         {
             bool isPseudo = false;
-            if (((CN<ColumnInfo>)this.C).H(columnName))
+            if (((IColumnListing<ColumnInfo>)this.C).H(columnName))
             {
                 isPseudo = AL.tH(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
             }
@@ -2203,7 +2203,7 @@ namespace ceo190K
             {
                 isKeyword = true;
             }
-            else if (((CN<ColumnInfo>)this.C).H(columnName) && AL.tH(this.C.r(columnName).GetExtraInfo
+            else if (((IColumnListing<ColumnInfo>)this.C).H(columnName) && AL.tH(this.C.r(columnName).GetExtraInfo
                 ("ispseudocolumn"), false))
             {
                 isKeyword = true;
@@ -2535,7 +2535,7 @@ namespace ceo190K
         private string orderByClause = "";
         private string expandClause = "";
         protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
-        private string[] aggregateFunctions = Vtd.dcu;
+        private string[] aggregateFunctions = ODataDefaults.dcu;
         private ODataQueryTranslator.eK countMode = ODataQueryTranslator.eK.calcNone;
         protected internal TableColumns C = null;
         private SimpleList<string> customFilterColumns = null;
@@ -2603,7 +2603,7 @@ namespace ceo190K
         {
         }
 
-        internal sealed class eM : Xu
+        internal sealed class eM : TextSlot
         {
             public string DataType = "";
             public bool IsCollection = false;

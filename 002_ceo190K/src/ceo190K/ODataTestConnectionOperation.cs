@@ -17,7 +17,7 @@ namespace ceo190K {
 			context.ci((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
 			check = m;
 			if (!check) {
-				throw gEV.V("Test Connection", "Unrecognized response from the server.", new object[0]);
+				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);
 			}
 		}
 		public string c() {
@@ -31,7 +31,7 @@ namespace ceo190K {
 		public virtual void Ut(OperationItem response) {
 			bool check = response.ns("href") != 0 || m;
 			if (!check) {
-				throw gEV.V("Test Connection", "The server did not return any tables.", new object[0]);
+				throw ODataErrors.V("Test Connection", "The server did not return any tables.", new object[0]);
 			}
 
 			m = true;

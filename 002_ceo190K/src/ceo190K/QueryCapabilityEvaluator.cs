@@ -30,10 +30,10 @@ namespace ceo190K {
 				a = null;
 				O = true;
 			}
-			T = Vtd.Y(U, U.GetConnectionProperty("Url"));
-			this.u = Vtd.K(U, U.GetConnectionProperty("Url"));
-			this.q = Vtd.G(U, U.GetConnectionProperty("Url"));
-			functionNames = Vtd.Y(U);
+			T = ODataDefaults.Y(U, U.GetConnectionProperty("Url"));
+			this.u = ODataDefaults.K(U, U.GetConnectionProperty("Url"));
+			this.q = ODataDefaults.G(U, U.GetConnectionProperty("Url"));
+			functionNames = ODataDefaults.Y(U);
 			check = !this.u;
 			if (!check) {
 				f(ResultInfo.Complete);
