@@ -85,7 +85,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Takes the token of the next page of a query.</summary>
-	internal interface LV {
+	internal interface INextPageSink {
 		void UM(string token);
 	}
 
@@ -93,7 +93,7 @@ namespace ceo190K {
 	/// A page provider that pages by offset ("size|cdataoffset=offset" tokens): Q says whether
 	/// it has started, r sets the page size, UM takes the next token.
 	/// </summary>
-	internal class LO : LV {
+	internal class OffsetPageProvider : INextPageSink {
 		internal bool started = false;
 		internal int size = 1000;
 		internal string token = null;
@@ -116,7 +116,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A page provider that follows the service's next links one after the other.</summary>
-	internal class Fs : LV {
+	internal class NextLinkPageProvider : INextPageSink {
 		internal string token = null;
 		public void UM(string next) { token = next; }
 	}
@@ -157,7 +157,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The Graph settings of a connection: GraphHelpers.E gives the column of a table that refers to its
 	/// parent (References), GraphHelpers.I gives the input the access token (OAuthAccessToken, else one got
-	/// with the refresh token); gIK.r says whether the connection signs in as an application, with
+	/// with the refresh token); GraphSignIn.r says whether the connection signs in as an application, with
 	/// no signed-in user (me).
 	/// </summary>
 	internal static partial class GraphHelpers {
@@ -190,32 +190,32 @@ namespace ceo190K {
 		}
 	}
 
-	internal static class gIK {
+	internal static class GraphSignIn {
 		public static bool r(IDataConnection connection) {
 			return AL.tS(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.tS(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
 		}
 	}
 
 	/// <summary>A source of bytes to send (a file).</summary>
-	internal interface ILt {
+	internal interface IByteSource {
 		Stream Open();
 	}
 
 	/// <summary>A file to send.</summary>
-	internal sealed class ItH : ILt {
+	internal sealed class FileByteSource : IByteSource {
 		private readonly string path;
-		public ItH(string path) { this.path = path; }
+		public FileByteSource(string path) { this.path = path; }
 		public Stream Open() { return File.OpenRead(path); }
 	}
 
 	internal static partial class AL {
 		/// <summary>A file an operation names, as a source of bytes.</summary>
-		public static ILt A(OperationContext context, string path) {
-			return new ItH(path);
+		public static IByteSource A(OperationContext context, string path) {
+			return new FileByteSource(path);
 		}
 
 		/// <summary>All the bytes of a source.</summary>
-		public static byte[] T(ILt source) {
+		public static byte[] T(IByteSource source) {
 			using (Stream stream = source.Open())
 			using (MemoryStream copy = new MemoryStream()) {
 				stream.CopyTo(copy);

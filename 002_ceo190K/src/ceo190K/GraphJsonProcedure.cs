@@ -70,9 +70,9 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 	/// </summary>
  
   private void ResolveRoute(ExchangeDataConnection connection){
-    // If gIK.r holds for this connection, UserId is required, and the query fails when it is
+    // If GraphSignIn.r holds for this connection, UserId is required, and the query fails when it is
     // empty.
-    if(gIK.r(connection) && AL.fM(connection.GetConnectionProperty("UserId"))){
+    if(GraphSignIn.r(connection) && AL.fM(connection.GetConnectionProperty("UserId"))){
       throw GraphResources.K("500","Required Input or Connection Property: [{0}] is missing, or not supported by this query.",new object[]{"UserId"});
     }
 

@@ -298,7 +298,7 @@ namespace ceo190K {
 
     private void LoadUserAndGroup(OperationContext input) {
       ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
-      noCurrentUser = gIK.r(connection);
+      noCurrentUser = GraphSignIn.r(connection);
 
       if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
         throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");

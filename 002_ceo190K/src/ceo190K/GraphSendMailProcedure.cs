@@ -85,7 +85,7 @@ namespace ceo190K
                         if (!fe)
                         {
                             String file = arrA[1].Substring(1);
-                            Byte[] FileBytes = AL.T((ILt)AL.A(dcy, file));
+                            Byte[] FileBytes = AL.T((IByteSource)AL.A(dcy, file));
                             attJSON = attJSON + AL.fN(FileBytes);
                         }
                         else

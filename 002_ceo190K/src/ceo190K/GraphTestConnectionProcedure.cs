@@ -20,7 +20,7 @@ namespace ceo190K
             GraphHelpers.I(this.w);
 
             String uri = GraphHelpers.V(this.ddd) + "me";
-            if (gIK.r(this.ddd))
+            if (GraphSignIn.r(this.ddd))
             {
                 uri = GraphHelpers.V(this.ddd) + "users?$top=1";
             }

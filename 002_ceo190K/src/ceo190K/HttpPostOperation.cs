@@ -61,7 +61,7 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.T((ILt)new ItH(StringHelpers.V(value, "file:///".Length))));
+									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.V(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");

@@ -108,7 +108,7 @@ namespace ceo190K {
                 if (!AL.fM(idUrl))
                     idUrl = "";
             }
-            LV pageProvider = (LV)h.nn("pageprovider");
+            INextPageSink pageProvider = (INextPageSink)h.nn("pageprovider");
             pageIndex = 0;
             // A top value is sent only when the query has a LIMIT, top is allowed, ddq.H() holds
             // and the table is not a navigation. Otherwise limit stays 0 and later checks treat it
@@ -122,22 +122,22 @@ namespace ceo190K {
             if (ddx && !useIdUrl) {
                 pageSize = ddd.G("PageSize", 1000);
                 deb = 0;
-                if (pageProvider is LO) {
+                if (pageProvider is OffsetPageProvider) {
                     usesPageProvider = true;
                     // Without a next-row token the provider is only set up for its first call
                     // (size and a starting token) and the method returns before any URL or query
                     // option is built.
                     if (AL.fM(h.nU("rows@next"))) {
-                        ((LO)pageProvider).Q(false);
-                        ((LO)pageProvider).r(pageSize);
-                        ((LO)pageProvider).UM("foo");
+                        ((OffsetPageProvider)pageProvider).Q(false);
+                        ((OffsetPageProvider)pageProvider).r(pageSize);
+                        ((OffsetPageProvider)pageProvider).UM("foo");
                         return;
                     } else {
                         int[] offsetOut = new int[1];
-                        // LO.W parses the page token into a start offset (returned) and a page
+                        // OffsetPageProvider.W parses the page token into a start offset (returned) and a page
                         // size (written to offsetOut[0]), so both deb and pageSize come from the
                         // same token.
-                        deb = LO.W(h.nU("rows@next"), offsetOut);
+                        deb = OffsetPageProvider.W(h.nU("rows@next"), offsetOut);
                         pageSize = offsetOut[0];
                     }
                 }
@@ -150,7 +150,7 @@ namespace ceo190K {
                     w.yh("urltype", h.nU("urltype"));
                 hasUrl = true;
             }
-            if (!AL.fM(h.nU("rows@next")) && !(pageProvider is LO)) {
+            if (!AL.fM(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
                 String nextRows = h.nU("rows@next");
                 pageIndex = 0;
                 if (limit > 0)
@@ -328,20 +328,20 @@ namespace ceo190K {
                         nextPage = ResolveUrl(X, nextPage);
                     }
                 }
-                if (pageProvider is LO) {
+                if (pageProvider is OffsetPageProvider) {
                     if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
                         FollowRabbitHole();
-                    ((LO)pageProvider).UM("cdataoffset=" + (nextOffset++));
+                    ((OffsetPageProvider)pageProvider).UM("cdataoffset=" + (nextOffset++));
                 } else
-                    ((Fs)pageProvider).UM(nextPage);
+                    ((NextLinkPageProvider)pageProvider).UM(nextPage);
             } else {
                 if (!AL.fM(currentPage) && usesPageProvider) {
-                    if (pageProvider is LO) {
+                    if (pageProvider is OffsetPageProvider) {
                         if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
                             FollowRabbitHole();
-                        ((LO)pageProvider).UM(currentPage);
+                        ((OffsetPageProvider)pageProvider).UM(currentPage);
                     } else
-                        ((Fs)pageProvider).UM(currentPage);
+                        ((NextLinkPageProvider)pageProvider).UM(currentPage);
                 }
             }
         }
