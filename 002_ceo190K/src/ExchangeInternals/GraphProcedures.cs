@@ -166,7 +166,7 @@ namespace ceo190K {
 	internal class GraphGetOAuthAccessTokenProcedure : IOperation {
 		public void R(OperationContext context) {
 			OperationItem outputs = Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).L(context, outputs);
 		}
 
 		internal static OperationItem Outputs(OperationContext context) {
@@ -187,7 +187,7 @@ namespace ceo190K {
 	internal class GraphGetOAuthAuthorizationUrlProcedure : IOperation {
 		public void R(OperationContext context) {
 			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
 
 		public string c() {
@@ -199,7 +199,7 @@ namespace ceo190K {
 	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IOperation {
 		public void R(OperationContext context) {
 			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}
 
 		public string c() {

@@ -532,7 +532,7 @@ namespace ceo190K {
         }
     }
 
-    internal class ggY
+    internal class OAuthFlow
     {
         public string Q;
 
@@ -705,7 +705,7 @@ namespace ceo190K {
         }
     }
 
-    class ggL : ggY {
+    class AzureADOAuthFlow : OAuthFlow {
         public static string D;
 
         public static string[] U;
@@ -742,7 +742,7 @@ namespace ceo190K {
         /// Version 2.0 endpoints take a scope from the outputs. Any other version takes the
         /// resource passed in.
         /// </summary>
-        public ggL(string resource, OperationItem outputs) {
+        public AzureADOAuthFlow(string resource, OperationItem outputs) {
             endpointVersion = outputs.nX("oauthendpointversion");
             base.O = "2.0";
             SetEndpointUrls();
@@ -867,7 +867,7 @@ namespace ceo190K {
             X = AL.mb(n[endpointIndex], V);
         }
         
-        static ggL() {
+        static AzureADOAuthFlow() {
             D = "https://login.microsoftonline.com/{0}/adminconsent";
             U = new string[3]
             {
