@@ -132,13 +132,13 @@ namespace ceo190K {
 	/// sensitive flag, property name); B counts or adds rows, Y reads one, G sorts them by name,
 	/// L gives them all.
 	/// </summary>
-	internal sealed class CF {
+	internal sealed class ConnectionPropertyRows {
 		/// <summary>The marker for rows added after the table was built.</summary>
 		internal const int U = 1;
 		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
 		private readonly SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 
-		public CF(string[] records) {
+		public ConnectionPropertyRows(string[] records) {
 			for (int i = 0; i + Columns.Length <= records.Length; i += Columns.Length) {
 				string[] record = new string[Columns.Length];
 				Array.Copy(records, i, record, 0, Columns.Length);

@@ -192,7 +192,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables of the given types (all when none are given), sorted when the options ask.</summary>
-		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
 				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.I(t, info.GetTableType()))) {
@@ -207,7 +207,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables when the table types are customized (the provider keeps one kind).</summary>
-		internal TableListing w(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing w(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			return l(catalog, schema, table, tableTypes, options);
 		}
 
@@ -227,7 +227,7 @@ namespace ceo190K {
 			return new TableColumns(J(catalog, schema, table, null));
 		}
 
-		internal ColumnInfo[] J(string catalog, string schema, string table, Pq options) {
+		internal ColumnInfo[] J(string catalog, string schema, string table, ColumnListingOptions options) {
 			if (!AL.fM(table)) {
 				return GetColumns(catalog, schema, table);
 			}
@@ -372,7 +372,7 @@ namespace ceo190K {
 				}
 				string type = AL.tN(row.nX("DataTypeName"), "string");
 				bool key = AL.tH(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, dm.A(type), AL.tm(row.nX("ColumnSize"), 0),
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.tm(row.nX("ColumnSize"), 0),
 					AL.tm(row.nX("NumericPrecision"), 0), AL.tm(row.nX("NumericScale"), 0), type, false, true, false, AL.tH(row.nX("IsNullable"), true), AL.tH(row.nX("IsReadOnly"), false), key, false,
 					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
 			}

@@ -33,7 +33,7 @@ namespace ceo190K {
 					values.Add(key, extraInfo.p(key));
 				}
 			}
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, dm.A(typeName), AL.tm(size, 0), 0, 0, typeName,
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.tm(size, 0), 0, 0, typeName,
 				isGenerated, false, AL.tH(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
 		}
 
@@ -77,7 +77,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The engine's data types and the type names the metadata tables write.</summary>
-	internal static class dm {
+	internal static class DataTypeNames {
 		public static string tz(int dataType) {
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_BOOLEAN: return "boolean";
@@ -106,7 +106,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
-	internal static class OY {
+	internal static class MetadataRows {
 		public static OperationItem G() {
 			return new OperationItem();
 		}
@@ -147,7 +147,7 @@ namespace ceo190K {
 			string regex = AL.MJ(pattern);
 			items.RemoveAll(item => {
 				string v = Field(item, field);
-				return v == null || !Am.H(v, regex);
+				return v == null || !LikeMatcher.H(v, regex);
 			});
 		}
 
@@ -226,14 +226,14 @@ namespace ceo190K {
 	}
 
 	/// <summary>How the data connection lists tables: catalogs and schemas expanded (j), sorted (k).</summary>
-	internal sealed class Pr {
+	internal sealed class TableListingOptions {
 		public bool j;
 		public bool o;
 		public bool k;
 	}
 
 	/// <summary>How the data connection lists columns (extra information, cache, pseudo and call columns).</summary>
-	internal sealed class Pq {
+	internal sealed class ColumnListingOptions {
 		public bool P;
 		public bool R;
 		public bool Q;
@@ -327,28 +327,28 @@ namespace ceo190K {
 	}
 
 	/// <summary>Whether an expression is a parameter of the statement.</summary>
-	internal static class jH {
+	internal static class StatementParameters {
 		public static bool Q(SqlExpression expression) {
 			return SqlValueExpression.IsParameter(expression);
 		}
 	}
 
 	/// <summary>The fetch modes of a query: schema only (CommandBehavior.SchemaOnly).</summary>
-	internal static class PK {
+	internal static class FetchModes {
 		public static bool T(int behavior) {
 			return (behavior & (int)System.Data.CommandBehavior.SchemaOnly) != 0;
 		}
 	}
 
 	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.MJ), ignoring case.</summary>
-	internal static class Am {
+	internal static class LikeMatcher {
 		public static bool H(string text, string regex) {
 			return Regex.IsMatch(text, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
 		}
 	}
 
 	/// <summary>The message of an error, with the messages of its causes.</summary>
-	internal static class VVO {
+	internal static class ErrorMessages {
 		public static string Y(Exception error) {
 			string message = AL.QK(error);
 			for (Exception inner = error.InnerException; inner != null; inner = inner.InnerException) {
@@ -361,7 +361,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>A request error with an HTTP-like status code (400: the query is wrong).</summary>
-	internal static class Nm {
+	internal static class RequestErrors {
 		public static OperationException p(int code, string message) {
 			return new OperationException(code.ToString(CultureInfo.InvariantCulture), message);
 		}

@@ -110,7 +110,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
-	internal static class bEK {
+	internal static class YesNoSetting {
 		public static bool E(string value) {
 			return AL.tH(value, false);
 		}

@@ -308,7 +308,7 @@ namespace ceo190K {
 			bool condition = parser.GetSelect() == null;
 			if (condition)
 			{
-				throw Nm.p(400, XI.u("Only SELECT queries can be executed on metadata tables."));
+				throw RequestErrors.p(400, XI.u("Only SELECT queries can be executed on metadata tables."));
 			}
 			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
 			EvdeFen.Sql.SqlTable table = select.GetTable();
@@ -330,7 +330,7 @@ namespace ceo190K {
 			}
 			// When this check on maxRows holds, no rows are fetched at all. The resolver and
 			// visitor above have still run over the statement.
-			condition = PK.T(maxRows);
+			condition = FetchModes.T(maxRows);
 			if (condition)
 			{
 				return new MetadataResultSet(new SimpleList<OperationItem>(), select, this.dataConnection, null);
@@ -527,7 +527,7 @@ namespace ceo190K {
 																condition = AL.tS("sys_connection_props", select.GetTableName()) || AL.tS("sys_connection_properties", select.GetTableName());
 																if (condition)
 																{
-																	CF properties = ProviderInfo.f();
+																	ConnectionPropertyRows properties = ProviderInfo.f();
 																	SimpleList<string> propertyNames = this.dataConnection.ListConnectionPropertyNames();
 																	for (int index = 0; index < properties.B(); index++)
 																	{
@@ -580,7 +580,7 @@ namespace ceo190K {
 																			sessionProperty.Add("True");
 																			sessionProperty.Add("True");
 																			sessionProperty.Add(name);
-																			properties.B(sessionProperty.Q(), CF.U);
+																			properties.B(sessionProperty.Q(), ConnectionPropertyRows.U);
 																		}
 																	}
 																	properties.G();
@@ -674,7 +674,7 @@ namespace ceo190K {
 			{
 				foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
 				{
-					OperationItem row = OY.G();
+					OperationItem row = MetadataRows.G();
 					row.yh("CatalogName", catalog.GetCatalogName());
 					condition = extraColumns != null;
 					if (condition)
@@ -708,7 +708,7 @@ namespace ceo190K {
 			{
 				foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
 				{
-					OperationItem row = OY.G();
+					OperationItem row = MetadataRows.G();
 					row.yh("CatalogName", schema.GetCatalogName());
 					row.yh("SchemaName", schema.GetSchemaName());
 					rows.Add(row);
@@ -719,7 +719,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, SimpleList<ExtraColumn> extraColumns)
 		{
-			Pr options = new Pr();
+			TableListingOptions options = new TableListingOptions();
 			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
 			options.o = false;
 			options.k = ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
@@ -758,7 +758,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -833,7 +833,7 @@ namespace ceo190K {
 				{
 					foreach (OperationItem entry in entries)
 					{
-						OperationItem row = OY.G();
+						OperationItem row = MetadataRows.G();
 						// Without a key column, the entry's own Id field is read.
 						row.yh("Id", entry.nX(AL.fM(keyColumn) ? "Id" : keyColumn));
 						row.yh("Batch", batch);
@@ -881,7 +881,7 @@ namespace ceo190K {
 						int keyIndex = AL.fM(keyColumn) ? -1 : metadata.u(keyColumn, null);
 						while (resultSet.Next())
 						{
-							OperationItem row = OY.G();
+							OperationItem row = MetadataRows.G();
 							condition = keyIndex > -1;
 							if (condition)
 							{
@@ -939,7 +939,7 @@ namespace ceo190K {
 			for (int i = 0; i < indexes.B(); i++)
 			{
 				EvdeFen.Sql.IndexInfo info = indexes.u(i);
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
 				row.yh("TableName", info.GetTableName());
@@ -971,7 +971,7 @@ namespace ceo190K {
 			}
 			for (int i = 0; i < views.B(); i++)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.TableInfo info = views.j(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1084,12 +1084,12 @@ namespace ceo190K {
 				{
 					// Load failures are reported to the connection and not thrown, so the query
 					// returns no rows instead of failing.
-					this.dataConnection.ek(VVO.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
 				}
 			}
 			else
 			{
-				Pq options = new Pq();
+				ColumnListingOptions options = new ColumnListingOptions();
 				options.P = true;
 				options.R = false;
 				options.Q = true;
@@ -1105,7 +1105,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(VVO.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
 				}
 			}
 			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1128,7 +1128,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < columns.B(); i++)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.ColumnInfo info = columns.N(i);
 				bool isPseudoColumn = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
 				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
@@ -1190,7 +1190,7 @@ namespace ceo190K {
 				condition = AL.fM(dataTypeName);
 				if (condition)
 				{
-					dataTypeName = dm.tz(dataType);
+					dataTypeName = DataTypeNames.tz(dataType);
 				}
 				row.yh("DataTypeName", dataTypeName);
 				// A size, scale or precision of -1 means unknown, and the cell is left unset
@@ -1300,7 +1300,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(VVO.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
 				}
 				// Failures are reported and not thrown, so an empty array still produces a valid,
 				// empty result.
@@ -1314,7 +1314,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(VVO.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
 				}
 				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 			}
@@ -1343,7 +1343,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedures.B(); i++)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.SpInfo info = procedures.Q(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1383,7 +1383,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedureParameters.B(); i++)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.SpParameterInfo info = procedureParameters.x(i);
 				row.yh("CatalogName", info.GetCatalogName());
 				row.yh("SchemaName", info.GetSchemaName());
@@ -1432,7 +1432,7 @@ namespace ceo190K {
 			status.I(replicate);
 			while (status.Q())
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				row.yh("ReplicateId", status.K());
 				row.yh("Query", status.C());
 				row.yh("Source", status.L());
@@ -1468,7 +1468,7 @@ namespace ceo190K {
 
 		private static OperationItem ToQueryStatsRow(QueryStat stats)
 		{
-			OperationItem row = OY.G();
+			OperationItem row = MetadataRows.G();
 			row.yh("Id", stats.P);
 			row.yh("ConnectionId", stats.x);
 			row.yh("Sql", stats.l);
@@ -2031,7 +2031,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				row.yh("CatalogName", foreignKey.GetFkCatalogName());
 				row.yh("SchemaName", foreignKey.GetFkSchemaName());
 				row.yh("TableName", foreignKey.GetFkTableName());
@@ -2059,7 +2059,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)
 			{
-				OperationItem row = OY.G();
+				OperationItem row = MetadataRows.G();
 				row.yh("CatalogName", column.GetCatalogName());
 				row.yh("SchemaName", column.GetSchemaName());
 				row.yh("TableName", column.GetTableName());
@@ -2094,7 +2094,7 @@ namespace ceo190K {
 					condition = StringHelpers.I(op, "LIKE");
 					if (condition)
 					{
-						matched = Am.H(cell, AL.MJ(value));
+						matched = LikeMatcher.H(cell, AL.MJ(value));
 					}
 					else
 					{
@@ -2132,7 +2132,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", VVO.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.Y(ex), ex);
 					}
 				}
 			}
@@ -2156,7 +2156,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", VVO.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.Y(ex), ex);
 					}
 				}
 			}
@@ -2167,7 +2167,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetInformationRows()
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			OperationItem row = OY.G();
+			OperationItem row = MetadataRows.G();
 			row.yh("Product", ProviderInfo.T("Product"));
 			row.yh("Version", ProviderInfo.T("Version"));
 			row.yh("Datasource", ProviderInfo.T("Datasource"));
@@ -2451,7 +2451,7 @@ namespace ceo190K {
 
 		private static OperationItem SqlInfoRow(string name, string value)
 		{
-			OperationItem row = OY.G();
+			OperationItem row = MetadataRows.G();
 			row.yh("NAME", name);
 			row.yh("VALUE", value);
 			return row;
@@ -2459,7 +2459,7 @@ namespace ceo190K {
 
 		private static OperationItem OptionRow(string name, string value)
 		{
-			OperationItem row = OY.G();
+			OperationItem row = MetadataRows.G();
 			row.yh("Name", name);
 			row.yh("Value", value);
 			return row;
@@ -2587,14 +2587,14 @@ namespace ceo190K {
 				string[] values = new string[expressions.Length];
 				for (int i = 0; i < expressions.Length; i++)
 				{
-					condition = jH.Q(expressions[i]);
+					condition = StatementParameters.Q(expressions[i]);
 					if (condition)
 					{
 						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
 						condition = parameter == null;
 						if (condition)
 						{
-							throw Nm.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName()));
+							throw RequestErrors.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName()));
 						}
 						values[i] = parameter.GetValueAsString();
 					}
@@ -2676,7 +2676,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				condition = jH.Q(expression);
+				condition = StatementParameters.Q(expression);
 				if (condition)
 				{
 					// A parameter reference with no matching parameter fails with a 400 error
@@ -2685,7 +2685,7 @@ namespace ceo190K {
 					condition = parameter == null;
 					if (condition)
 					{
-						throw Nm.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName()));
+						throw RequestErrors.p(400, XI.u("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName()));
 					}
 					result = parameter.GetValueAsString();
 				}

@@ -146,11 +146,11 @@ else
     /// In order these are: display name, description, type ("bool" or "string"), comma-separated
     /// allowed values (empty when any value is accepted), default, category (empty for none), a
     /// "true"/"false" flag, an always-empty field, an always-"false" flag, a "true"/"false" flag
-    /// set only on secret-bearing settings, and the key name. CF receives the array without the
+    /// set only on secret-bearing settings, and the key name. ConnectionPropertyRows receives the array without the
     /// count, so adding or removing a single line shifts every later record. Example: 64 settings ×
     /// 11 = 704 strings.
     /// </summary>
-    static public CF f(){
+    static public ConnectionPropertyRows f(){
       List<string> L=new List<string>();
       L.Add("Always Request Table Dependencies");
       // This record has no category, shown by the empty sixth field, unlike the Caching, Firewall,
@@ -871,8 +871,8 @@ else
       L.Add("false");
       L.Add("false");
       L.Add("Views");
-      // CF receives the whole flat array; the 11-field layout has to match however CF splits it.
-      CF ccf=new CF(L.ToArray());
+      // ConnectionPropertyRows receives the whole flat array; the 11-field layout has to match however ConnectionPropertyRows splits it.
+      ConnectionPropertyRows ccf=new ConnectionPropertyRows(L.ToArray());
       return ccf;
     }
 

@@ -33,7 +33,7 @@ namespace ceo190K {
       private byte[] GetDefaultManifest() {
          // The blank line ends the main manifest section.
          String text = "Manifest-Version: 1.0\n\n";
-         return VVr.Vb(text);
+         return NameComparison.Vb(text);
       }
       public String G() {
          return this.manifest;
