@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// <summary>The states of the query translator (ODataQueryTranslator) that its file uses without declaring.</summary>
 	internal partial class ODataQueryTranslator {
 		/// <summary>What a COUNT in the select list asks for: nothing, the count alone, or the count beside the rows.</summary>
-		internal enum eK { calcNone, calcRows, calcSelevAndRows }
+		internal enum CountMode { calcNone, calcRows, calcSelevAndRows }
 
 		/// <summary>What became of one criteria: turned into a filter (eval), taken otherwise (handled), or left for the engine (skipsql).</summary>
 		internal enum ex { eval, handled, skipsql }
@@ -18,7 +18,7 @@ namespace ceo190K {
 	/// name or a literal's value, null for NULL), its column (T) and, for an IN list, its values (l).
 	/// </summary>
 	internal class ComparisonOperand {
-		public QueryHelpers.Gl D;
+		public QueryHelpers.OperandKind D;
 		public string C;
 		public ColumnInfo T;
 		public SimpleList<string> l;
@@ -26,7 +26,7 @@ namespace ceo190K {
 
 	internal static partial class QueryHelpers {
 		/// <summary>The kinds of a comparison's side.</summary>
-		internal enum Gl { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
+		internal enum OperandKind { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 
 		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
 		public static ComparisonOperand Z(SqlValueExpression expression, ComparisonOperand operand) {
@@ -39,7 +39,7 @@ namespace ceo190K {
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
 		public static ComparisonOperand Tm(SqlExpressionList list, ComparisonOperand operand) {
 			operand.l = new SimpleList<string>();
-			operand.D = Gl.STRING_CONSTANT;
+			operand.D = OperandKind.STRING_CONSTANT;
 			operand.C = "";
 			bool first = true;
 			foreach (SqlExpression item in list.GetExprList()) {
@@ -53,16 +53,16 @@ namespace ceo190K {
 			return operand;
 		}
 
-		private static Gl Kind(SqlValue value) {
+		private static OperandKind Kind(SqlValue value) {
 			switch (value.GetValueType()) {
 				case SqlValueType.NUMBER:
-					return Gl.NUMERIC_CONSTANT;
+					return OperandKind.NUMERIC_CONSTANT;
 				case SqlValueType.DATETIME:
-					if (value.GetDataType() == ColumnInfo.DATA_TYPE_DATE) return Gl.DATE_CONSTANT;
-					if (value.GetDataType() == ColumnInfo.DATA_TYPE_TIME) return Gl.TIME_CONSTANT;
-					return Gl.DATETIME_CONSTANT;
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_DATE) return OperandKind.DATE_CONSTANT;
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_TIME) return OperandKind.TIME_CONSTANT;
+					return OperandKind.DATETIME_CONSTANT;
 				default:
-					return Gl.STRING_CONSTANT;
+					return OperandKind.STRING_CONSTANT;
 			}
 		}
 	}

@@ -78,11 +78,11 @@ namespace ceo190K
         public virtual string V()
         {
             string countOption = null;
-            if (this.countMode == ODataQueryTranslator.eK.calcSelevAndRows)
+            if (this.countMode == ODataQueryTranslator.CountMode.calcSelevAndRows)
             {
                 countOption = "InlineCount";
             }
-            else if (this.countMode == ODataQueryTranslator.eK.calcRows)
+            else if (this.countMode == ODataQueryTranslator.CountMode.calcRows)
             {
                 countOption = "CountOnly";
             }
@@ -279,11 +279,11 @@ namespace ceo190K
 
             if (hasOther && hasCount)
             {
-                this.countMode = eK.calcSelevAndRows;
+                this.countMode = CountMode.calcSelevAndRows;
             }
             else if (hasCount)
             {
-                this.countMode = ODataQueryTranslator.eK.calcRows;
+                this.countMode = ODataQueryTranslator.CountMode.calcRows;
             }
         }
 
@@ -1023,12 +1023,12 @@ namespace ceo190K
                 // Records "key column = literal" pairs for a direct key lookup. The ContainsKey
                 // check means a second equality on the same key falls to the else branch and turns
                 // the lookup off, instead of overwriting the first value.
-                if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != QueryHelpers.Gl.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
+                if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
                 {
                     this.keyLookup.KeyValues.tk(leftOperand.T, rightOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
-                else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != QueryHelpers.Gl.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
+                else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
                 {
                     this.keyLookup.KeyValues.tk(rightOperand.T, leftOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
@@ -1070,11 +1070,11 @@ namespace ceo190K
                 {
                     result = ex.skipsql;
                 }
-                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.Gl.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT)))
+                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
                 {
                     string keyword = "";
                     string value = "";
-                    if (leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE)
+                    if (leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE)
                     {
                         keyword = leftOperand.C;
                         value = rightOperand.C;
@@ -1091,7 +1091,7 @@ namespace ceo190K
                         rawFilter.lq(value);
                     }
                 }
-                else if (leftOperand.D == QueryHelpers.Gl.KEYWORD_TABLE || rightOperand.D == QueryHelpers.Gl.KEYWORD_TABLE)
+                else if (leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE || rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE)
                 {
                     result = ex.handled;
                 }
@@ -1116,7 +1116,7 @@ namespace ceo190K
                 // property in i. They can only be filtered when dfj allows a navigation path.
                 if (this.dfe)
                 {
-                    if (leftOperand.D == QueryHelpers.Gl.MARK_FIELD)
+                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName());
                         isBaseColumn = ODataRequestBuilder.x(column);
@@ -1144,7 +1144,7 @@ namespace ceo190K
                         }
                     }
 
-                    if (rightOperand.D == QueryHelpers.Gl.MARK_FIELD)
+                    if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD)
                     {
                         ColumnInfo column = this.C.r(((SqlGeneralColumn)criteria.GetRight()).GetColumnName());
                         isBaseColumn = ODataRequestBuilder.x(column);
@@ -1185,7 +1185,7 @@ namespace ceo190K
                     // last '|' is kept, then everything before ".Edm." is taken. For example,
                     // "X|Ns.Kind.Edm.Int32" gives "Ns.Kind". String literals compared with such a
                     // column are formatted as that enum.
-                    if (leftOperand.D == QueryHelpers.Gl.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
+                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = leftOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1195,7 +1195,7 @@ namespace ceo190K
 
                         enumType = StringHelpers.V(enumType, 0, enumType.IndexOf(".Edm."));
                     }
-                    else if (rightOperand.D == QueryHelpers.Gl.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
+                    else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = rightOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1209,7 +1209,7 @@ namespace ceo190K
                     string text = "";
                     // A field operand with an empty name yields no text, and only an empty string
                     // is appended.
-                    if ((leftOperand.D != QueryHelpers.Gl.MARK_FIELD || !leftOperand.C.Equals("")) && (rightOperand.D != QueryHelpers.Gl.MARK_FIELD || !rightOperand.C.Equals("")))
+                    if ((leftOperand.D != QueryHelpers.OperandKind.MARK_FIELD || !leftOperand.C.Equals("")) && (rightOperand.D != QueryHelpers.OperandKind.MARK_FIELD || !rightOperand.C.Equals("")))
                     {
                         // IN and NOT IN expand into equalities joined by OR. For example, "Id IN
                         // (1,2)" becomes "(Id eq 1 or Id eq 2)", and NOT IN wraps the same list in
@@ -1217,9 +1217,9 @@ namespace ceo190K
                         if (rightOperand.l != null && rightOperand.l.f() > 0)
                         {
                             TextBuilder alternatives = new TextBuilder();
-                            if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
+                            if (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
                             {
-                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                             }
 
                             ICursor<string> values = rightOperand.l.C();
@@ -1228,7 +1228,7 @@ namespace ceo190K
                                 while (values.MoveNext())
                                 {
                                     string value = values.Current;
-                                    string formatted = this.K(value, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                    string formatted = this.K(value, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                                     alternatives.lq(((alternatives.T() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
                                 }
                             }
@@ -1275,7 +1275,7 @@ namespace ceo190K
                                 // The lambda form needs the collection on the left, so the
                                 // operands are swapped and the comparison is mirrored. For
                                 // example, "5 gt Tags" becomes "Tags/any(x: x lt 5)".
-                                if (leftOperand.D != QueryHelpers.Gl.MARK_FIELD)
+                                if (leftOperand.D != QueryHelpers.OperandKind.MARK_FIELD)
                                 {
                                     eM swap = rightOperand;
                                     rightOperand = leftOperand;
@@ -1304,7 +1304,7 @@ namespace ceo190K
                                 if (op.Equals("like"))
                                 {
                                     op = "eq";
-                                    if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT)
+                                    if (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)
                                     {
                                         string pattern = rightOperand.C;
                                         if (pattern.IndexOf('%') == 0)
@@ -1322,7 +1322,7 @@ namespace ceo190K
                                 }
 
                                 text = leftOperand.C + "/" + this.lambdaOperator + "(x: x " + op + " " + this
-                                    .K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "") + ")";
+                                    .K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "") + ")";
                             }
                         }
                         else if (op.Equals("like"))
@@ -1331,9 +1331,9 @@ namespace ceo190K
                             // locally.
                             if (this.dfh)
                             {
-                                if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
+                                if (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
                                 {
-                                    leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                    leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                                 }
 
                                 text = this.BuildLikeFilter(leftOperand.C, rightOperand.C);
@@ -1355,9 +1355,9 @@ namespace ceo190K
                             }
                             else
                             {
-                                if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT || rightOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATE_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
+                                if (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
                                 {
-                                    rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                    rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                                 }
 
                                 text = leftOperand.C + " eq " + rightOperand.C;
@@ -1365,14 +1365,14 @@ namespace ceo190K
                         }
                         else
                         {
-                            if (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT || leftOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATE_CONSTANT || leftOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
+                            if (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
                             {
-                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                             }
 
-                            if (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT || rightOperand.D == QueryHelpers.Gl.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATE_CONSTANT || rightOperand.D == QueryHelpers.Gl.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.Gl.TIME_CONSTANT)
+                            if (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || rightOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
                             {
-                                rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.Gl.STRING_CONSTANT) ? enumType : "");
+                                rightOperand.C = this.K(rightOperand.C, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                             }
 
                             text = leftOperand.C + " " + op + " " + rightOperand.C;
@@ -1465,7 +1465,7 @@ namespace ceo190K
 
             if (AL.fM(dataType))
             {
-                if (right.D == QueryHelpers.Gl.NUMERIC_CONSTANT || left.D == QueryHelpers.Gl.NUMERIC_CONSTANT)
+                if (right.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || left.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT)
                 {
                     dataType = ODataRequestBuilder.j(8);
                 }
@@ -1565,7 +1565,7 @@ namespace ceo190K
         private eM ResolveColumnOperand(SqlGeneralColumn column)
         {
             eM operand = new eM();
-            operand.D = QueryHelpers.Gl.MARK_FIELD;
+            operand.D = QueryHelpers.OperandKind.MARK_FIELD;
             ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
             operand.T = info;
             operand.IsCollection = AL.tH(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
@@ -1578,7 +1578,7 @@ namespace ceo190K
 
             if (name.StartsWith("EvdeFen."))
             {
-                operand.D = QueryHelpers.Gl.KEYWORD_TABLE;
+                operand.D = QueryHelpers.OperandKind.KEYWORD_TABLE;
             }
             else if (name.IndexOf('.') > -1)
             {
@@ -1588,7 +1588,7 @@ namespace ceo190K
             operand.C = name;
             if (this.IsPseudoColumn(column.GetColumnName()))
             {
-                operand.D = QueryHelpers.Gl.KEYWORD_TABLE;
+                operand.D = QueryHelpers.OperandKind.KEYWORD_TABLE;
             }
 
             return operand;
@@ -1602,7 +1602,7 @@ namespace ceo190K
         private eM ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
         {
             eM operand = new eM();
-            operand.D = QueryHelpers.Gl.FORMULA;
+            operand.D = QueryHelpers.OperandKind.FORMULA;
             if (!m(formula, this.aggregateFunctions))
             {
                 operand.C = this.FormatFunction(formula);
@@ -2536,7 +2536,7 @@ namespace ceo190K
         private string expandClause = "";
         protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
         private string[] aggregateFunctions = ODataDefaults.dcu;
-        private ODataQueryTranslator.eK countMode = ODataQueryTranslator.eK.calcNone;
+        private ODataQueryTranslator.CountMode countMode = ODataQueryTranslator.CountMode.calcNone;
         protected internal TableColumns C = null;
         private SimpleList<string> customFilterColumns = null;
         private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
