@@ -24,12 +24,12 @@ namespace Exchange.Tests {
 		internal const string NextEvents = "{\"value\":[{\"id\":\"E2\",\"subject\":\"Launch\",\"start\":{\"dateTime\":\"2024-03-08T09:00:00.0000000\",\"timeZone\":\"UTC\"}}]}";
 
 		internal static Connection Open(string url) {
-			Nb data = new Nb();
+			ExchangeDataConnection data = new ExchangeDataConnection();
 			data.SetConnectionProperty("schema", "MSGraph");
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");
 			data.SetConnectionProperty("oauthaccesstoken", "TOKEN");
-			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			Connection connection = new Connection(data, ExchangeProviderConfig.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
 			connection.Open();
 			return connection;
 		}

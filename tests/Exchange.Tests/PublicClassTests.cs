@@ -13,7 +13,7 @@ namespace Exchange.Tests {
 	/// <summary>
 	/// The public classes the add-in reads Exchange through. No licence validator is to be had, so
 	/// the public connection refuses to open; the jobs run behind that check on the data connection,
-	/// the data-access chain (gVj.m) and the public data reader.
+	/// the data-access chain (ExchangeProviderConfig.m) and the public data reader.
 	/// </summary>
 	public class PublicClassTests {
 		[Fact]
@@ -48,12 +48,12 @@ namespace Exchange.Tests {
 
 		/// <summary>Runs a statement the way the command does: through the engine statement on the connection's chain.</summary>
 		internal static IResultSet Execute(string url, string sql, QueryParameterCollection parameters = null) {
-			Nb data = new Nb();
+			ExchangeDataConnection data = new ExchangeDataConnection();
 			data.SetConnectionProperty("server", url);
 			data.SetConnectionProperty("authscheme", "NONE");
 			data.SetConnectionProperty("platform", "Exchange2013");
 			data.SetConnectionProperty("pagesize", "1000"); // the connection's default (PageSize)
-			Connection connection = new Connection(data, gVj.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
+			Connection connection = new Connection(data, ExchangeProviderConfig.m(data, DataAccessOptions.EnhancedQuery), TimeZoneOption.Default);
 			connection.Open();
 			Statement statement = connection.GetStatementFactory().CreateStatement(connection, (int)CommandType.Text, sql);
 			return statement.ExecuteResultSet(parameters ?? new QueryParameterCollection());
@@ -97,7 +97,7 @@ namespace Exchange.Tests {
 			}
 		}
 
-		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused, on Graph too before the dependency layer (gVC) reads the table's $metadata.</summary>
+		/// <summary>The command's parameters (an Input one has the direction 0) are bound by name before any request: the DELETE deletes the item given only; a parameter not given is refused, on Graph too before the dependency layer (GraphDependencyFilterDataAccess) reads the table's $metadata.</summary>
 		[Fact]
 		public void AParameterisedDeleteDeletesTheItemGivenOnly() {
 			List<string> requests = new List<string>();

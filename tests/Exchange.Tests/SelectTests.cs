@@ -6,7 +6,7 @@ using Xunit;
 
 namespace Exchange.Tests {
 	/// <summary>
-	/// The SELECT procedure (gIC) over a local EWS endpoint: the WHERE becomes a FindItem
+	/// The SELECT procedure (ExchangeSelectProcedure) over a local EWS endpoint: the WHERE becomes a FindItem
 	/// restriction, the found items are read with GetItem and come back as rows.
 	/// </summary>
 	public class SelectTests {
@@ -33,20 +33,20 @@ namespace Exchange.Tests {
 				"</t:CalendarItem></m:Items></m:GetItemResponseMessage></m:ResponseMessages></m:GetItemResponse>");
 		}
 
-		private static IrX[] Select(LocalEws ews, string sql, List<string> requests) {
-			return Run(new gIC(), ews, sql, null);
+		private static OperationItem[] Select(LocalEws ews, string sql, List<string> requests) {
+			return Run(new ExchangeSelectProcedure(), ews, sql, null);
 		}
 
 		/// <summary>Runs a procedure on a connection to the local endpoint; itemId stands for the id the statement names.</summary>
-		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId) {
-			return Run(procedure, ews, sql, itemId, new IrX());
+		private static OperationItem[] Run(IOperation procedure, LocalEws ews, string sql, string itemId) {
+			return Run(procedure, ews, sql, itemId, new OperationItem());
 		}
 
-		private static IrX[] Run(IW procedure, LocalEws ews, string sql, string itemId, IrX inputs) {
-			Nb connection = new Nb();
+		private static OperationItem[] Run(IOperation procedure, LocalEws ews, string sql, string itemId, OperationItem inputs) {
+			ExchangeDataConnection connection = new ExchangeDataConnection();
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
-			IrX input = new IrX();
+			OperationItem input = new OperationItem();
 			input.yh("server", ews.Url);
 			input.yh("authscheme", "NONE");
 			input.yh("platform", "Exchange2013");
@@ -54,7 +54,7 @@ namespace Exchange.Tests {
 				input.yh("ItemId", itemId);
 			}
 			AL.OW(inputs, input, true);
-			IKd context = new IKd(input);
+			OperationContext context = new OperationContext(input);
 			context.Put("connection", connection);
 			context.Put("query", sql == null ? null : SqlParser.Parse(sql));
 			procedure.R(context);
@@ -72,7 +72,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return request.Contains("<m:GetItem") ? GetItem() : Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new gIH(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
+				OperationItem[] rows = Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Calendar] SET Subject = 'Moved' WHERE ItemId = 'AAA2'", "AAA2");
 
 				Assert.Equal(2, requests.Count);
 				Assert.Contains("<m:UpdateItem", requests[1]);
@@ -91,7 +91,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return Reply(request.Contains("<m:GetItem") ? "GetItem" : "UpdateItem", "<m:Items><t:Contact><t:ItemId Id=\"C1\" ChangeKey=\"CK1\"/></t:Contact></m:Items>");
 			})) {
-				Run(new gIH(), ews, "UPDATE [Contacts] SET EmailAddress1 = 'bob@example.test', BusinessPhone = '555 0100' WHERE ItemId = 'C1'", "C1");
+				Run(new ExchangeUpdateProcedure(), ews, "UPDATE [Contacts] SET EmailAddress1 = 'bob@example.test', BusinessPhone = '555 0100' WHERE ItemId = 'C1'", "C1");
 
 				string update = requests[requests.Count - 1];
 				Assert.Contains("<t:IndexedFieldURI FieldURI=\"contacts:EmailAddress\" FieldIndex=\"EmailAddress1\">", update);
@@ -107,7 +107,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return Reply("CreateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"NEW1\" ChangeKey=\"CK9\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX[] rows = Run(new gIs(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
+				OperationItem[] rows = Run(new ExchangeInsertProcedure(), ews, "INSERT INTO [Calendar] (Subject, Location) VALUES ('Review', 'Room 2')", null);
 
 				Assert.Contains("<CreateItem", requests[0]);
 				Assert.Contains("<t:CalendarItem><t:Subject>Review</t:Subject><t:Location>Room 2</t:Location></t:CalendarItem>", requests[0]);
@@ -125,7 +125,7 @@ namespace Exchange.Tests {
 				if (request.Contains("<m:GetItem")) return GetItem();
 				return Reply("DeleteItem", "");
 			})) {
-				IrX[] rows = Run(new gIW(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
+				OperationItem[] rows = Run(new ExchangeDeleteProcedure(), ews, "DELETE FROM [Calendar] WHERE Subject = 'Launch'", null);
 
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" />", requests[0]);
 				Assert.Contains("<m:DeleteItem", requests[requests.Count - 1]);
@@ -141,7 +141,7 @@ namespace Exchange.Tests {
 				requests.Add(request);
 				return request.Contains("<m:FindItem") ? FindItem() : GetItem();
 			})) {
-				IrX[] rows = Select(ews, "SELECT * FROM [Calendar] WHERE Subject = 'Launch'", requests);
+				OperationItem[] rows = Select(ews, "SELECT * FROM [Calendar] WHERE Subject = 'Launch'", requests);
 
 				Assert.Equal(2, requests.Count);
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" /><t:FieldURIOrConstant><t:Constant Value=\"Launch\" /></t:FieldURIOrConstant></t:IsEqualTo></m:Restriction>", requests[0]);
@@ -149,7 +149,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<m:GetItem>", requests[1]);
 				Assert.Contains("Id=\"AAA2\"", requests[1]);
 
-				IrX row = Assert.Single(rows);
+				OperationItem row = Assert.Single(rows);
 				Assert.Equal("AAA2", row.nX("ItemId"));
 				Assert.Equal("Launch", row.nX("Subject"));
 				Assert.Equal("Go live", row.nX("Body"));
@@ -172,11 +172,11 @@ namespace Exchange.Tests {
 			List<string> requests = new List<string>();
 			string fault = string.Format(Envelope, "<m:FindItemResponse" + Messages + "><m:ResponseMessages><m:FindItemResponseMessage ResponseClass=\"Error\"><m:MessageText>The specified object was not found in the store.</m:MessageText><m:ResponseCode>ErrorItemNotFound</m:ResponseCode></m:FindItemResponseMessage></m:ResponseMessages></m:FindItemResponse>");
 			using (LocalEws ews = new LocalEws(request => { requests.Add(request); return FindItem(); })) {
-				Run(new gIX(), ews, null, null);
+				Run(new ExchangeTestConnectionProcedure(), ews, null, null);
 				Assert.Contains("<t:DistinguishedFolderId Id=\"inbox\"/>", requests[0]);
 			}
 			using (LocalEws ews = new LocalEws(request => fault)) {
-				Exception error = Assert.ThrowsAny<Exception>(() => Run(new gIX(), ews, null, null));
+				Exception error = Assert.ThrowsAny<Exception>(() => Run(new ExchangeTestConnectionProcedure(), ews, null, null));
 				Assert.Contains("The specified object was not found in the store.", error.Message);
 			}
 		}
@@ -191,10 +191,10 @@ namespace Exchange.Tests {
 				}
 				return Reply("UpdateFolder", "<m:Folders><t:Folder><t:FolderId Id=\"F1\" ChangeKey=\"CKG\"/></t:Folder></m:Folders>");
 			})) {
-				IrX inputs = new IrX();
+				OperationItem inputs = new OperationItem();
 				inputs.yh("operationname", "ewsUpdateFolder");
 				inputs.yh("FolderId", "F1");
-				IrX[] rows = Run(new gIN(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
+				OperationItem[] rows = Run(new ExchangeBaseOperation(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
 
 				Assert.Contains("<m:UpdateFolder", requests[1]);
 				Assert.Contains("<t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/>", requests[1]);
@@ -214,10 +214,10 @@ namespace Exchange.Tests {
 				}
 				return Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
-				IrX inputs = new IrX();
+				OperationItem inputs = new OperationItem();
 				inputs.yh("name", "Bob");
 				inputs.yh("emailaddress", "bob@example.test");
-				IrX[] rows = Run(new gIm(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
+				OperationItem[] rows = Run(new OperationEWSAddAttendee(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
 
 				string update = requests[requests.Count - 1];
 				Assert.Contains("<m:UpdateItem", update);

@@ -14,7 +14,7 @@ namespace EvdeFen.ADO.NET.Exchange {
 	public abstract class BaseConnection : DbConnection {
 		private Connection connection;
 
-		internal abstract Nb DataConnection { get; }
+		internal abstract ExchangeDataConnection DataConnection { get; }
 
 		/// <summary>The data access the engine runs statements through.</summary>
 		internal abstract IDataAccess GetDataAccess();
@@ -132,13 +132,13 @@ namespace ceo190K {
 	/// sensitive flag, property name); B counts or adds rows, Y reads one, G sorts them by name,
 	/// L gives them all.
 	/// </summary>
-	internal sealed class CF {
+	internal sealed class ConnectionPropertyRows {
 		/// <summary>The marker for rows added after the table was built.</summary>
 		internal const int U = 1;
 		private static readonly string[] Columns = { "Name", "ShortDescription", "Type", "Values", "Default", "Category", "Required", "Value", "IsSessionProperty", "IsSensitive", "PropertyName" };
-		private readonly INb<IrX> rows = new INb<IrX>();
+		private readonly SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 
-		public CF(string[] records) {
+		public ConnectionPropertyRows(string[] records) {
 			for (int i = 0; i + Columns.Length <= records.Length; i += Columns.Length) {
 				string[] record = new string[Columns.Length];
 				Array.Copy(records, i, record, 0, Columns.Length);
@@ -151,14 +151,14 @@ namespace ceo190K {
 		}
 
 		internal void B(string[] record, int kind) {
-			IrX row = new IrX();
+			OperationItem row = new OperationItem();
 			for (int i = 0; i < Columns.Length && i < record.Length; i++) {
 				row.yc(Columns[i], record[i]);
 			}
 			rows.Add(row);
 		}
 
-		internal IrX Y(int index) {
+		internal OperationItem Y(int index) {
 			return rows[index];
 		}
 
@@ -166,7 +166,7 @@ namespace ceo190K {
 			rows.Sort((a, b) => string.Compare(a.nX("Name"), b.nX("Name"), StringComparison.OrdinalIgnoreCase));
 		}
 
-		internal INb<IrX> L() {
+		internal SimpleList<OperationItem> L() {
 			return rows;
 		}
 	}

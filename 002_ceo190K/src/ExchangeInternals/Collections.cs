@@ -7,9 +7,9 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's list: a List with the short members its callers use (FP reads an entry, f counts).
 	/// </summary>
-	internal class INb<T> : List<T> {
-		public INb() { }
-		public INb(IEnumerable<T> items) : base(items) { }
+	internal class SimpleList<T> : List<T> {
+		public SimpleList() { }
+		public SimpleList(IEnumerable<T> items) : base(items) { }
 		public T FP(int index) { return this[index]; }
 		/// <summary>Inserts an entry at a place.</summary>
 		public void A(int index, T item) { Insert(index, item); }
@@ -19,22 +19,22 @@ namespace ceo190K {
 		/// <summary>Adds the entries of another list.</summary>
 		public void N(IEnumerable<T> items) { AddRange(items); }
 		/// <summary>The engine's list (as the data connection lists its property names) as the part's.</summary>
-		public static implicit operator INb<T>(ODataProvider.ValueList<T> items) {
-			return items == null ? null : new INb<T>(items);
+		public static implicit operator SimpleList<T>(ODataProvider.ValueList<T> items) {
+			return items == null ? null : new SimpleList<T>(items);
 		}
 		/// <summary>The entries as an array of the given element type.</summary>
 		public T[] m(Type elementType) { return ToArray(); }
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
 		public Cursor C() { return new Cursor(ToArray()); }
 
-		internal sealed class Cursor : ItE<T>, IDisposable {
+		internal sealed class Cursor : ICursor<T>, IDisposable {
 			private readonly T[] items;
 			private int index = -1;
 
 			public Cursor(T[] items) { this.items = items; }
 			public bool MoveNext() { return ++index < items.Length; }
 			public T get_Current() { return items[index]; }
-			T ItE<T>.Current { get { return items[index]; } }
+			T ICursor<T>.Current { get { return items[index]; } }
 			public void Dispose() { }
 		}
 	}
@@ -42,10 +42,10 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's untyped list over an ArrayList: u counts, m and B read an entry.
 	/// </summary>
-	internal class IOH : ArrayList {
-		public IOH() { }
-		public IOH(ICollection items) : base(items) { }
-		public IOH(int capacity) : base(capacity) { }
+	internal class ObjectList : ArrayList {
+		public ObjectList() { }
+		public ObjectList(ICollection items) : base(items) { }
+		public ObjectList(int capacity) : base(capacity) { }
 		public int u() { return Count; }
 		public object m(int index) { return this[index]; }
 		public object B(int index) { return this[index]; }
@@ -60,7 +60,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's typed map over a Hashtable (tk puts, E gets, as its callers use them).
 	/// </summary>
-	internal class INq<TKey, TValue> : Hashtable {
+	internal class TypedHashtable<TKey, TValue> : Hashtable {
 		public TValue E(TKey key) {
 			object value = base[key];
 			return value == null ? default(TValue) : (TValue)value;
@@ -74,7 +74,7 @@ namespace ceo190K {
 		/// <summary>The count of entries.</summary>
 		public int m() { return Count; }
 		/// <summary>A cursor over the keys.</summary>
-		public IOF I() { return new IOF(Keys); }
+		public KeyCursor I() { return new KeyCursor(Keys); }
 		public TValue tk(TKey key, TValue value) {
 			object previous = base[key];
 			base[key] = value;
@@ -86,7 +86,7 @@ namespace ceo190K {
 	/// String-keyed map that keeps insertion order and ignores case in its keys: j puts, p gets.
 	/// Mapping lists (xpath to column) and name lookups both use it.
 	/// </summary>
-	internal class IOj : IEnumerable {
+	internal class OrderedNameMap : IEnumerable {
 		private readonly OrderedDictionary entries = new OrderedDictionary(StringComparer.OrdinalIgnoreCase);
 
 		public void j(string key, object value) {
@@ -118,8 +118,8 @@ namespace ceo190K {
 			return entries.Count;
 		}
 		/// <summary>A cursor over the keys.</summary>
-		public IOF N() {
-			return new IOF(Keys());
+		public KeyCursor N() {
+			return new KeyCursor(Keys());
 		}
 		public string[] Keys() {
 			string[] keys = new string[entries.Count];

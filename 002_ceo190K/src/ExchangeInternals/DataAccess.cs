@@ -5,8 +5,8 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>
-	/// The bottom of the data access chain (gVj.m): runs each statement by the procedure gVj.I
-	/// registers for it, on the data connection (Nb.RunProcedure). SELECT, INSERT (ADD), UPDATE and
+	/// The bottom of the data access chain (ExchangeProviderConfig.m): runs each statement by the procedure ExchangeProviderConfig.I
+	/// registers for it, on the data connection (ExchangeDataConnection.RunProcedure). SELECT, INSERT (ADD), UPDATE and
 	/// DELETE on a table run the procedure of that name; INSERT and UPDATE on an attendee table
 	/// (Calendar_RequiredAttendees, Calendar_OptionalAttendees) run INSERTUPDATEATTENDEES; EXEC runs
 	/// the procedure registered under its name. The values of the WHERE's equalities joined by AND,
@@ -14,21 +14,21 @@ namespace ceo190K {
 	/// A SELECT's rows come back with the table's columns (those the statement names), other
 	/// statements with the rows they affected.
 	/// </summary>
-	internal class OH : ProxyIDataAccess {
+	internal class ProcedureDataAccess : ProxyIDataAccess {
 		private const string Operations = "MELMETRO.EXCHANGEADOOPS.";
 		private const string GraphOperations = "MELMETRO.OUTLOOKADOOPS.";
 
-		public OH(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+		public ProcedureDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
-		private Nb Data {
-			get { return (Nb)connection; }
+		private ExchangeDataConnection Data {
+			get { return (ExchangeDataConnection)connection; }
 		}
 
-		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, gVt), else the provider's.</summary>
+		/// <summary>The options of the connection's schema (the ProviderOptionsExtensionClass, ExchangeSchemaOptions), else the provider's.</summary>
 		public override DbOption GetDbOption() {
-			Type extension = gVj.G.GetConfigAsObject(DbOptions.ProviderOptionsExtensionClass) as Type;
-			DbOption options = extension == null ? null : ((rt)Activator.CreateInstance(extension)).Options(connection);
-			return options ?? gVj.G.Build();
+			Type extension = ExchangeProviderConfig.G.GetConfigAsObject(DbOptions.ProviderOptionsExtensionClass) as Type;
+			DbOption options = extension == null ? null : ((ProviderOptionsExtension)Activator.CreateInstance(extension)).Options(connection);
+			return options ?? ExchangeProviderConfig.G.Build();
 		}
 		public override TableInfo[] GetTables(string catalog, string schema, string table) { return connection.GetTables(catalog, schema, table); }
 		public override TableInfo[] GetViews(string catalog, string schema, string view) { return connection.GetViews(catalog, schema, view); }
@@ -42,23 +42,23 @@ namespace ceo190K {
 			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
 		}
 
-		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (IPE) applies what the request leaves out.</summary>
+		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (EnhancedDataAccess) applies what the request leaves out.</summary>
 		private bool Enhanced {
 			get { return AL.tH(connection.GetConnectionProperty("supportenhancedsql"), true); }
 		}
 
 		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
-		private IrX GraphInput() {
-			IrX values = new IrX();
+		private OperationItem GraphInput() {
+			OperationItem values = new OperationItem();
 			if (Graph) {
-				values.yc("url", gIF.V(connection));
+				values.yc("url", GraphHelpers.V(connection));
 			}
 			return values;
 		}
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
-			OI stats = OE.Y(Data.yZ(), parser.GetOriginal());
+			QueryStat stats = OE.Y(Data.yZ(), parser.GetOriginal());
 			try {
 				IResultSet result = Run(query, parser, parameters, behavior);
 				stats.bgj = Math.Max(0, result.GetRowsAffected());
@@ -72,9 +72,9 @@ namespace ceo190K {
 			// The metadata tables (sys_...) are answered by the metadata access.
 			string target = parser.GetStatement() == null ? null : parser.GetStatement().GetTableName();
 			if (!parser.IsStoredProcedure() && target != null && target.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
-				return new KN(connection).ExecuteQuery(query, parameters, behavior);
+				return new MetadataDataAccess(connection).ExecuteQuery(query, parameters, behavior);
 			}
-			IrX values = GraphInput();
+			OperationItem values = GraphInput();
 			if (parser.IsStoredProcedure()) {
 				SqlExecStatement exec = parser.GetExec();
 				if (exec.GetColumns() != null) {
@@ -89,11 +89,11 @@ namespace ceo190K {
 						values.yc(p.GetName().TrimStart('@'), p.GetValueAsString());
 					}
 				}
-				IrX[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
+				OperationItem[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
 				List<ColumnInfo> columns = new List<ColumnInfo>();
-				foreach (IrX row in outputs) {
+				foreach (OperationItem row in outputs) {
 					foreach (string output in row.nO()) {
-						if (!columns.Exists(c => ItW.I(c.GetColumnName(), output))) {
+						if (!columns.Exists(c => StringHelpers.I(c.GetColumnName(), output))) {
 							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 						}
 					}
@@ -116,19 +116,19 @@ namespace ceo190K {
 					}
 				}
 			}
-			bool attendees = ItW.I(table, "Calendar_RequiredAttendees") || ItW.I(table, "Calendar_OptionalAttendees");
+			bool attendees = StringHelpers.I(table, "Calendar_RequiredAttendees") || StringHelpers.I(table, "Calendar_OptionalAttendees");
 			string name;
 			switch (parser.GetStatementType()) {
 				case StatementType.SELECT: name = Graph ? "EXECUTESEARCH" : "SELECT"; break;
 				case StatementType.INSERT: name = Graph ? "EXECUTEINSERT" : attendees ? "INSERTUPDATEATTENDEES" : "ADD"; break;
 				case StatementType.UPDATE: name = Graph ? "EXECUTEUPDATE" : attendees ? "INSERTUPDATEATTENDEES" : "UPDATE"; break;
 				case StatementType.DELETE: name = Graph ? "EXECUTEDELETE" : "DELETE"; break;
-				default: throw new bA("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
+				default: throw new OperationException("", XI.u("The statement is not supported: {0}", parser.GetOriginal()));
 			}
-			IrX[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
+			OperationItem[] rows = Data.RunProcedure(Procedure((Graph ? GraphOperations : Operations) + name), parser, values);
 			if (Graph && parser.GetSelect() != null) {
 				// A page that names the next one (rows@next) is followed by a run for that page.
-				List<IrX> all = new List<IrX>(rows);
+				List<OperationItem> all = new List<OperationItem>(rows);
 				for (string next = Next(rows); !AL.fM(next); next = Next(rows)) {
 					values.yc("rows@next", next);
 					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
@@ -143,21 +143,21 @@ namespace ceo190K {
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
 				foreach (string input in inputs ? values.nO() : new string[0]) {
-					if (!Array.Exists(tableColumns, c => ItW.I(c.GetColumnName(), input))) {
+					if (!Array.Exists(tableColumns, c => StringHelpers.I(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}
 				}
 				return new ItemResultSet(columns.ToArray(), rows, -1, Data.awu);
 			}
 			int affected = 0;
-			foreach (IrX row in rows) {
+			foreach (OperationItem row in rows) {
 				affected += AL.tm(row.nX("@affectedrows"), 0);
 			}
-			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
 
 		/// <summary>The token of the page after the given rows (their last row's rows@next), or null.</summary>
-		private static string Next(IrX[] rows) {
+		private static string Next(OperationItem[] rows) {
 			return rows.Length == 0 ? null : rows[rows.Length - 1].nX("rows@next");
 		}
 
@@ -165,7 +165,7 @@ namespace ceo190K {
 		private static string Named(string procedure, bool graph) {
 			string suffix = "." + procedure.ToUpperInvariant();
 			string found = null;
-			foreach (string key in gVj.I.Keys) {
+			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				if (key.EndsWith(suffix, StringComparison.Ordinal)) {
 					if (key.StartsWith(graph ? GraphOperations : Operations, StringComparison.Ordinal)) {
 						return key;
@@ -176,15 +176,15 @@ namespace ceo190K {
 			if (found != null) {
 				return found;
 			}
-			throw new bA("", XI.u("The stored procedure [{0}] does not exist.", procedure));
+			throw new OperationException("", XI.u("The stored procedure [{0}] does not exist.", procedure));
 		}
 
-		internal static IW Procedure(string key) {
-			Type type = gVj.I.E(key);
+		internal static IOperation Procedure(string key) {
+			Type type = ExchangeProviderConfig.I.E(key);
 			if (type == null) {
-				throw new bA("", XI.u("The operation [{0}] has not been mapped.", key));
+				throw new OperationException("", XI.u("The operation [{0}] has not been mapped.", key));
 			}
-			return (IW)Activator.CreateInstance(type);
+			return (IOperation)Activator.CreateInstance(type);
 		}
 
 		/// <summary>The columns of the select list (all for *), in its order.</summary>
@@ -202,7 +202,7 @@ namespace ceo190K {
 			}
 			foreach (SqlColumn c in list) {
 				foreach (ColumnInfo column in columns) {
-					if (ItW.I(column.GetColumnName(), c.GetColumnName())) {
+					if (StringHelpers.I(column.GetColumnName(), c.GetColumnName())) {
 						chosen.Add(column);
 					}
 				}
@@ -222,15 +222,15 @@ namespace ceo190K {
 			}
 
 			protected override SqlColumn Visit(SqlColumn column) {
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => ItW.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => ItW.I(i, column.GetColumnName()))) {
-					throw new bA("", XI.u("The column {0} does not exist.", column.GetColumnName()));
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => StringHelpers.I(i, column.GetColumnName()))) {
+					throw new OperationException("", XI.u("The column {0} does not exist.", column.GetColumnName()));
 				}
 				return base.Visit(column);
 			}
 		}
 
 		/// <summary>"column = value" and, with SupportEnhancedSQL, "column IN (values)" conditions joined by AND, as inputs under the column's name (an IN's values joined by commas).</summary>
-		private void Equalities(SqlExpression expression, IrX values) {
+		private void Equalities(SqlExpression expression, OperationItem values) {
 			SqlCondition condition = expression as SqlCondition;
 			if (condition != null) {
 				if (condition.GetLogicOp() == SqlLogicalOperator.And) {
@@ -274,8 +274,8 @@ namespace ceo190K {
 	/// Other statements go on as they are (the schema's query evaluation answers Partial also for
 	/// statements the service runs whole, e.g. Graph's flattened columns, so it is not asked).
 	/// </summary>
-	internal class IPE : ProxyIDataAccess {
-		public IPE(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	internal class EnhancedDataAccess : ProxyIDataAccess {
+		public EnhancedDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
@@ -284,7 +284,7 @@ namespace ceo190K {
 			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
-			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || ItW.I(statement.GetTableName(), "Calendar_RequiredAttendees") || ItW.I(statement.GetTableName(), "Calendar_OptionalAttendees") || ItW.I(statement.GetTableName(), "Folders")) {
+			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || StringHelpers.I(statement.GetTableName(), "Calendar_RequiredAttendees") || StringHelpers.I(statement.GetTableName(), "Calendar_OptionalAttendees") || StringHelpers.I(statement.GetTableName(), "Folders")) {
 				return base.ExecuteQuery(query, parameters, behavior);
 			}
 			SqlSelectStatement select = new SqlSelectStatement(statement.GetDialectProcessor());
@@ -303,7 +303,7 @@ namespace ceo190K {
 			} finally {
 				statement.SetCriteria(where);
 			}
-			return new ItemResultSet(new ColumnInfo[0], new IrX[0], affected, -1);
+			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
 
 		/// <summary>A condition AND-ed with the WHERE's AND-ed conditions on a name the table lacks (an input: ImpersonationUser, ItemChangeKey ...).</summary>
@@ -313,17 +313,17 @@ namespace ceo190K {
 				return and.GetLogicOp() == SqlLogicalOperator.And ? Inputs(and.GetRight(), Inputs(and.GetLeft(), condition, columns), columns) : condition;
 			}
 			SqlGeneralColumn column = where is SqlCriteria ? ((SqlCriteria)where).GetLeft() as SqlGeneralColumn : null;
-			return column == null || Array.Exists(columns, c => ItW.I(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
+			return column == null || Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
 		}
 	}
 
 	/// <summary>
-	/// The outermost layer (gVj.m): each parameter of the statement takes the value of the command's
+	/// The outermost layer (ExchangeProviderConfig.m): each parameter of the statement takes the value of the command's
 	/// parameter of its name before a layer below reads the statement or sends a request; the
-	/// metadata tables (sys_...) read the parameters themselves (KN).
+	/// metadata tables (sys_...) read the parameters themselves (MetadataDataAccess).
 	/// </summary>
-	internal class YV : ProxyIDataAccess {
-		public YV(IDataConnection connection, IDataAccess next) : base(connection, next) { }
+	internal class ParameterBindingDataAccess : ProxyIDataAccess {
+		public ParameterBindingDataAccess(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
@@ -332,7 +332,7 @@ namespace ceo190K {
 				foreach (SqlValueExpression marker in parser.GetParameterList()) {
 					QueryParameter p = parameters.Get(marker.GetParameterName());
 					if (p == null) {
-						throw new bA("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
+						throw new OperationException("", XI.u("Unable to bind the parameter: {0}.", marker.GetParameterName()));
 					}
 					marker.UpdateValue(new SqlValue(p.GetDataType(), p.GetOriginalValue()));
 				}
@@ -347,12 +347,12 @@ namespace ceo190K {
 	/// </summary>
 	internal sealed class ItemResultSet : IResultSet {
 		private readonly ColumnInfo[] columns;
-		private readonly IrX[] rows;
+		private readonly OperationItem[] rows;
 		private readonly int affected;
 		private readonly int count;
 		private int index = -1;
 
-		public ItemResultSet(ColumnInfo[] columns, IrX[] rows, int affected, int limit) {
+		public ItemResultSet(ColumnInfo[] columns, OperationItem[] rows, int affected, int limit) {
 			this.columns = columns;
 			this.rows = rows;
 			this.affected = affected;
@@ -370,7 +370,7 @@ namespace ceo190K {
 		public object GetValue(int colIndex) { return GetValue(colIndex, columns[colIndex].GetDataType()); }
 
 		public object GetValue(int colIndex, int dataType) {
-			IrX row = rows[index];
+			OperationItem row = rows[index];
 			string name = columns[colIndex].GetColumnName();
 			if (!row.Has(name) || (row.nX(name).Length == 0 && dataType != ColumnInfo.DATA_TYPE_VARCHAR)) {
 				return null;

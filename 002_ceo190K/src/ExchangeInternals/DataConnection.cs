@@ -13,7 +13,7 @@ namespace ceo190K {
 	/// tables the part ships as data (Tables/*.txt, one line per column: name, type, flags,
 	/// FieldURI, response path, FieldIndex), which GetTables and GetColumns report.
 	/// </summary>
-	internal class Nb : IDataConnection {
+	internal class ExchangeDataConnection : IDataConnection {
 		private readonly Dictionary<string, string> properties = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 		private static readonly Dictionary<string, ColumnInfo[]> tables = LoadTables();
 		/// <summary>The row limit of a trial licence; -1 when there is none.</summary>
@@ -27,10 +27,10 @@ namespace ceo190K {
 		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
 		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
 
-		public Nb() { }
+		public ExchangeDataConnection() { }
 
 		/// <summary>A data connection for the given framework (the name is kept for the log).</summary>
-		public Nb(string framework) {
+		public ExchangeDataConnection(string framework) {
 			properties["framework"] = framework ?? "";
 		}
 
@@ -87,25 +87,25 @@ namespace ceo190K {
 		/// Runs a procedure on this connection: its input holds the connection properties, its
 		/// context the connection and the parsed query; returns the rows it publishes.
 		/// </summary>
-		internal IrX[] RunProcedure(IW procedure, SqlParser query) {
-			return RunProcedure(procedure, query, new IrX());
+		internal OperationItem[] RunProcedure(IOperation procedure, SqlParser query) {
+			return RunProcedure(procedure, query, new OperationItem());
 		}
 
 		/// <summary>Runs a procedure with the given values among its inputs (after the connection properties).</summary>
-		internal IrX[] RunProcedure(IW procedure, SqlParser query, IrX values) {
-			IrX input = new IrX();
+		internal OperationItem[] RunProcedure(IOperation procedure, SqlParser query, OperationItem values) {
+			OperationItem input = new OperationItem();
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
 			AL.OW(values, input, true);
-			IKd context = new IKd(input);
+			OperationContext context = new OperationContext(input);
 			context.Put("connection", this);
 			context.Put("query", query);
 			procedure.R(context);
-			IrX[] rows = context.Published();
+			OperationItem[] rows = context.Published();
 			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
 				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {
-				lastWrite = new Lq(query.GetStatement().GetTable(), new INb<IrX>(rows), null, query);
+				lastWrite = new LastModification(query.GetStatement().GetTable(), new SimpleList<OperationItem>(rows), null, query);
 			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
@@ -115,17 +115,17 @@ namespace ceo190K {
 		}
 
 		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
-		internal void S(IOj values) {
+		internal void S(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
 				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
 			}
 		}
 
 		/// <summary>The last INSERT, UPDATE or DELETE run on this connection (sys_identity), or null.</summary>
-		private Lq lastWrite;
+		private LastModification lastWrite;
 		private readonly string id = Guid.NewGuid().ToString("N");
 
-		internal Lq ii() {
+		internal LastModification ii() {
 			return lastWrite;
 		}
 
@@ -135,8 +135,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The connection's cache database (none is kept).</summary>
-		internal mH L() {
-			return new mH();
+		internal CacheDatabase L() {
+			return new CacheDatabase();
 		}
 
 		/// <summary>Writes a message to the connection's log.</summary>
@@ -144,10 +144,10 @@ namespace ceo190K {
 			Log(message);
 		}
 
-		/// <summary>The data access chain the connection's statements run through (gVj.m).</summary>
+		/// <summary>The data access chain the connection's statements run through (ExchangeProviderConfig.m).</summary>
 		internal IDataAccess iO() {
 			DataAccessOptions options = AL.tH(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
-			return gVj.m(this, options);
+			return ExchangeProviderConfig.m(this, options);
 		}
 
 		/// <summary>The extension that names the data types (none: the type names are the engine's).</summary>
@@ -156,31 +156,31 @@ namespace ceo190K {
 		}
 
 		internal DbOption bZ() {
-			return gVj.G.Build();
+			return ExchangeProviderConfig.G.Build();
 		}
 
 		internal bool ev(DbOptions option, bool defaultValue) {
-			return gVj.G.GetConfigAsBoolean(option, defaultValue);
+			return ExchangeProviderConfig.G.GetConfigAsBoolean(option, defaultValue);
 		}
 
 		internal string eR(DbOptions option, string defaultValue) {
-			return gVj.G.GetConfigAsString(option, defaultValue);
+			return ExchangeProviderConfig.G.GetConfigAsString(option, defaultValue);
 		}
 
 		/// <summary>An option as a list text (a list option joined by commas).</summary>
 		internal string r(DbOptions option) {
-			object value = gVj.G.GetConfigAsObject(option, null);
+			object value = ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 			string[] list = value as string[];
 			return list != null ? string.Join(",", list) : (string)value;
 		}
 
 		internal object II(DbOptions option) {
-			return gVj.G.GetConfigAsObject(option, null);
+			return ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 		}
 
-		/// <summary>Whether the provider's capability list (bEd.I) names the capability.</summary>
+		/// <summary>Whether the provider's capability list (ProviderInfo.I) names the capability.</summary>
 		internal bool IV(string capability) {
-			return Array.Exists(bEd.I().Split(','), c => ItW.I(c.Trim(), capability));
+			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.I(c.Trim(), capability));
 		}
 
 		internal CatalogInfo[] Q() {
@@ -192,14 +192,14 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables of the given types (all when none are given), sorted when the options ask.</summary>
-		internal tV l(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => ItW.I(t, info.GetTableType()))) {
+				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.I(t, info.GetTableType()))) {
 					found.Add(info);
 				}
 			}
-			tV tables = new tV(found);
+			TableListing tables = new TableListing(found);
 			if (options != null && options.k) {
 				tables.G();
 			}
@@ -207,27 +207,27 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables when the table types are customized (the provider keeps one kind).</summary>
-		internal tV w(string catalog, string schema, string table, string[] tableTypes, Pr options) {
+		internal TableListing w(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			return l(catalog, schema, table, tableTypes, options);
 		}
 
-		internal tV r(string catalog, string schema, string view) {
-			return new tV(GetViews(catalog, schema, view));
+		internal TableListing r(string catalog, string schema, string view) {
+			return new TableListing(GetViews(catalog, schema, view));
 		}
 
 		/// <summary>Tables and views together.</summary>
-		internal tV g(string catalog, string schema, string table, bool includeHidden) {
+		internal TableListing g(string catalog, string schema, string table, bool includeHidden) {
 			List<TableInfo> found = new List<TableInfo>(GetTables(catalog, schema, table));
 			found.AddRange(GetViews(catalog, schema, table));
-			return new tV(found);
+			return new TableListing(found);
 		}
 
 		/// <summary>The columns of a table, or of every table when none is named.</summary>
-		internal CP mv(string catalog, string schema, string table) {
-			return new CP(J(catalog, schema, table, null));
+		internal TableColumns mv(string catalog, string schema, string table) {
+			return new TableColumns(J(catalog, schema, table, null));
 		}
 
-		internal ColumnInfo[] J(string catalog, string schema, string table, Pq options) {
+		internal ColumnInfo[] J(string catalog, string schema, string table, ColumnListingOptions options) {
 			if (!AL.fM(table)) {
 				return GetColumns(catalog, schema, table);
 			}
@@ -243,8 +243,8 @@ namespace ceo190K {
 			return new ForeignKeyInfo[0];
 		}
 
-		internal Or a(string catalog, string schema, string procedure, bool includeHidden) {
-			return new Or(GetProcedures(catalog, schema, procedure));
+		internal ProcedureListing a(string catalog, string schema, string procedure, bool includeHidden) {
+			return new ProcedureListing(GetProcedures(catalog, schema, procedure));
 		}
 
 		internal Oq ml(string catalog, string schema, string procedure) {
@@ -252,14 +252,14 @@ namespace ceo190K {
 		}
 
 		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>
-		internal YF mg(string catalog, string schema, string table) {
+		internal IndexListing mg(string catalog, string schema, string table) {
 			List<IndexInfo> found = new List<IndexInfo>();
 			foreach (ColumnInfo column in J(catalog, schema, table, null)) {
 				if (column.GetIsKey()) {
 					found.Add(new IndexInfo(GetCatalogName(), GetSchemaName(), column.GetTableName(), "PrimaryKey", column.GetColumnName(), true, true, 0, "A", 1, null));
 				}
 			}
-			return new YF(found);
+			return new IndexListing(found);
 		}
 
 		public string GetConnectionProperty(string name) {
@@ -299,7 +299,7 @@ namespace ceo190K {
 			}
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (string name in tables.Keys) {
-				if (AL.fM(table) || ItW.I(name, table)) {
+				if (AL.fM(table) || StringHelpers.I(name, table)) {
 					found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), name, "TABLE", null, "", false, null));
 				}
 			}
@@ -322,26 +322,26 @@ namespace ceo190K {
 		private TableInfo[] graphViews;
 		private readonly Dictionary<string, ColumnInfo[]> graphColumns = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
 
-		private IrX[] RunGraph(string procedure, string table) {
-			IrX values = new IrX();
-			values.yc("url", gIF.V(this));
+		private OperationItem[] RunGraph(string procedure, string table) {
+			OperationItem values = new OperationItem();
+			values.yc("url", GraphHelpers.V(this));
 			if (table != null) {
 				values.yc("tablename", table);
 			}
-			return RunProcedure(OH.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
+			return RunProcedure(ProcedureDataAccess.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
 		}
 
 		private static TableInfo[] Named(TableInfo[] tables, string name) {
 			if (AL.fM(name)) {
 				return tables;
 			}
-			return Array.FindAll(tables, t => ItW.I(t.GetTableName(), name));
+			return Array.FindAll(tables, t => StringHelpers.I(t.GetTableName(), name));
 		}
 
 		/// <summary>The tables or views a Graph procedure lists (TableName, Description and the other values as extra information).</summary>
 		private TableInfo[] GraphTables(string procedure, string type) {
 			List<TableInfo> found = new List<TableInfo>();
-			foreach (IrX row in RunGraph(procedure, null)) {
+			foreach (OperationItem row in RunGraph(procedure, null)) {
 				RequestParameters extra = new RequestParameters();
 				foreach (string name in row.nO()) {
 					if (name != "TableName" && name != "Description") {
@@ -360,8 +360,8 @@ namespace ceo190K {
 				return known;
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
-			foreach (IrX row in RunGraph("LISTCOLUMNS", table)) {
-				if (!AL.fM(row.nX("TableName")) && !ItW.I(row.nX("TableName"), table)) {
+			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
+				if (!AL.fM(row.nX("TableName")) && !StringHelpers.I(row.nX("TableName"), table)) {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
@@ -372,7 +372,7 @@ namespace ceo190K {
 				}
 				string type = AL.tN(row.nX("DataTypeName"), "string");
 				bool key = AL.tH(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, dm.A(type), AL.tm(row.nX("ColumnSize"), 0),
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.tm(row.nX("ColumnSize"), 0),
 					AL.tm(row.nX("NumericPrecision"), 0), AL.tm(row.nX("NumericScale"), 0), type, false, true, false, AL.tH(row.nX("IsNullable"), true), AL.tH(row.nX("IsReadOnly"), false), key, false,
 					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
 			}
@@ -383,28 +383,28 @@ namespace ceo190K {
 		public ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			// The metadata tables (sys_...) are the metadata access's.
 			if (table != null && table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase)) {
-				return new KN(this).GetColumns(catalog, schema, table);
+				return new MetadataDataAccess(this).GetColumns(catalog, schema, table);
 			}
 			if (Graph) {
 				if (GetTables(catalog, schema, table).Length == 0 && GetViews(catalog, schema, table).Length == 0) {
-					throw new bA("", XI.u("The table [{0}] does not exist.", table));
+					throw new OperationException("", XI.u("The table [{0}] does not exist.", table));
 				}
 				return GraphColumns(table);
 			}
 			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
-				if (ItW.I(entry.Key, table)) {
+				if (StringHelpers.I(entry.Key, table)) {
 					return entry.Value;
 				}
 			}
-			throw new bA("", XI.u("The table [{0}] does not exist.", table));
+			throw new OperationException("", XI.u("The table [{0}] does not exist.", table));
 		}
 
-		/// <summary>The procedures EXEC runs: the operations gVj registers, each under the last part of its key, once.</summary>
+		/// <summary>The procedures EXEC runs: the operations ExchangeProviderConfig registers, each under the last part of its key, once.</summary>
 		public SpInfo[] GetProcedures(string catalog, string schema, string procedure) {
 			List<SpInfo> found = new List<SpInfo>();
-			foreach (string key in gVj.I.Keys) {
+			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				string name = key.Substring(key.LastIndexOf('.') + 1);
-				if ((AL.fM(procedure) || ItW.I(name, procedure)) && !found.Exists(p => ItW.I(p.GetProcedureName(), name))) {
+				if ((AL.fM(procedure) || StringHelpers.I(name, procedure)) && !found.Exists(p => StringHelpers.I(p.GetProcedureName(), name))) {
 					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));
 				}
 			}
@@ -432,7 +432,7 @@ namespace ceo190K {
 
 		private static Dictionary<string, ColumnInfo[]> LoadTables() {
 			Dictionary<string, ColumnInfo[]> loaded = new Dictionary<string, ColumnInfo[]>(StringComparer.OrdinalIgnoreCase);
-			Assembly assembly = typeof(Nb).Assembly;
+			Assembly assembly = typeof(ExchangeDataConnection).Assembly;
 			const string prefix = "ceo190K.Tables.";
 			foreach (string resource in assembly.GetManifestResourceNames()) {
 				if (!resource.StartsWith(prefix) || !resource.EndsWith(".txt")) {
@@ -483,8 +483,8 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>The data connection the connection makes (for a framework named by bEd.s).</summary>
-	internal sealed class Nu : Nb {
+	/// <summary>The data connection the connection makes (for a framework named by ProviderInfo.s).</summary>
+	internal sealed class Nu : ExchangeDataConnection {
 		public Nu(string framework) : base(framework) { }
 	}
 }

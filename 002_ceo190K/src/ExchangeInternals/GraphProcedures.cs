@@ -5,7 +5,7 @@ using System.Web.Script.Serialization;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-	internal static partial class gIF {
+	internal static partial class GraphHelpers {
 		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
 		public static string V(IDataConnection connection) {
 			string root = connection == null ? null : connection.GetConnectionProperty("Server");
@@ -17,15 +17,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// EXECUTESEARCH: a SELECT on a Graph table: the Graph query translator (gVm) gives the URL of
+	/// EXECUTESEARCH: a SELECT on a Graph table: the Graph query translator (GraphQueryTranslator) gives the URL of
 	/// the table for the signed-in user, a user or a group (or of one entity, an expansion such as an
 	/// event's instances), the query handler adds $select, $filter, $orderby and $top and reads the
 	/// JSON rows.
 	/// </summary>
-	internal class gIj : VtL, IW {
-		public new void R(IKd h) {
+	internal class GraphSearchProcedure : ODataQueryHandler, IOperation {
+		public new void R(OperationContext h) {
 			L(h);
-			gVm translator = new gVm();
+			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
 			SqlParser query = (SqlParser)h.nn("query");
 			translator.p(query.GetSelect().GetCriteria());
@@ -43,13 +43,13 @@ namespace ceo190K {
 	/// become the properties of the entity (their Graph names and EDM types), sent as JSON to the
 	/// URL the Graph query translator gives; each entity the service returns is published.
 	/// </summary>
-	internal abstract class gIw : VtN, IW, HV {
-		protected internal gVm t;
+	internal abstract class GraphWriteProcedure : ODataRequestBuilder, IOperation, IItemSink {
+		protected internal GraphQueryTranslator t;
 		protected internal string table;
 
-		public void R(IKd h) {
+		public void R(OperationContext h) {
 			L(h);
-			t = new gVm();
+			t = new GraphQueryTranslator();
 			t.u(h);
 			SqlParser query = (SqlParser)h.nn("query");
 			table = query.GetStatement().GetTableName();
@@ -59,21 +59,21 @@ namespace ceo190K {
 			w.yh("format", "JSON");
 			w.yh("odataversion", "4.0");
 			Properties(query);
-			Vzt service = new Vzt(new IKd(w, this));
+			ODataService service = new ODataService(new OperationContext(w, this));
 			service.yf("4.0");
 			service.yG("JSON");
 			Send(service);
 		}
 
-		protected abstract void Send(Vzt service);
+		protected abstract void Send(ODataService service);
 
 		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
 		private void Properties(SqlParser query) {
 			if (query.GetStatement().GetColumns() == null || query.GetStatementType() == StatementType.DELETE) return;
-			ColumnInfo[] columns = ms.j(ddd, table);
+			ColumnInfo[] columns = QueryHelpers.j(ddd, table);
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
-					if (!ItW.I(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
+					if (!StringHelpers.I(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
 					string name = AL.tN(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
 					w.yq("propertyname", name);
 					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
@@ -82,8 +82,8 @@ namespace ceo190K {
 			}
 		}
 
-		public void Ut(IrX row) {
-			IrX output = dcy.qX();
+		public void Ut(OperationItem row) {
+			OperationItem output = dcy.qX();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk(row.nc());
@@ -101,8 +101,8 @@ namespace ceo190K {
 		}
 	}
 
-	internal class gIt : gIw {
-		protected override void Send(Vzt service) {
+	internal class GraphInsertProcedure : GraphWriteProcedure {
+		protected override void Send(ODataService service) {
 			string url = t.B();
 			string entitySet = table.ToLower();
 			if (!url.EndsWith("/")) {
@@ -115,15 +115,15 @@ namespace ceo190K {
 		}
 	}
 
-	internal class gIz : gIw {
-		protected override void Send(Vzt service) {
+	internal class GraphUpdateProcedure : GraphWriteProcedure {
+		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
-	internal class gIO : gIw {
-		protected override void Send(Vzt service) {
+	internal class GraphDeleteProcedure : GraphWriteProcedure {
+		protected override void Send(ODataService service) {
 			w.yh("id", t.B());
 			service.W("DELETE");
 			dcy.Ul("@affectedrows", "1");
@@ -132,15 +132,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTTABLES: the Graph tables of the provider (those its procedures and slicers name), each with its href and entity type.</summary>
-	internal class gVW : IW {
+	internal class GraphListTablesProcedure : IOperation {
 		private static readonly string[][] tables = {
 			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
-		public void R(IKd output) {
-			string root = gIF.V((Nb)output.nn("connection"));
+		public void R(OperationContext output) {
+			string root = GraphHelpers.V((ExchangeDataConnection)output.nn("connection"));
 			foreach (string[] table in tables) {
-				gVd.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
+				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}
 		}
 
@@ -150,11 +150,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
-	internal class gVu : Vtz, IW {
-		public new void R(IKd context) {
+	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IOperation {
+		public new void R(OperationContext context) {
 			L(context);
 			string table = context.nU("tablename");
-			TableInfo info = ms.Y(context, table, true);
+			TableInfo info = QueryHelpers.Y(context, table, true);
 			entityTypeName = AL.tN(info.GetExtraInfo("entity"), table);
 			odataTableName = table;
 			navigationPropertiesAsViews = false;
@@ -163,14 +163,14 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
-	internal class gVb : IW {
-		public void R(IKd context) {
-			IrX outputs = Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).L(context, outputs);
+	internal class GraphGetOAuthAccessTokenProcedure : IOperation {
+		public void R(OperationContext context) {
+			OperationItem outputs = Outputs(context);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).L(context, outputs);
 		}
 
-		internal static IrX Outputs(IKd context) {
-			IrX outputs = new IrX();
+		internal static OperationItem Outputs(OperationContext context) {
+			OperationItem outputs = new OperationItem();
 			AL.OW(context.qa(), outputs, true);
 			if (AL.fM(outputs.nX("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
@@ -184,10 +184,10 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
-	internal class gVs : IW {
-		public void R(IKd context) {
-			IrX outputs = gVb.Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).r(context, outputs);
+	internal class GraphGetOAuthAuthorizationUrlProcedure : IOperation {
+		public void R(OperationContext context) {
+			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
 
 		public string c() {
@@ -196,10 +196,10 @@ namespace ceo190K {
 	}
 
 	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
-	internal class gVV : IW {
-		public void R(IKd context) {
-			IrX outputs = gVb.Outputs(context);
-			new ggL("https://graph.microsoft.com/", outputs).Q(context, outputs);
+	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IOperation {
+		public void R(OperationContext context) {
+			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
+			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}
 
 		public string c() {
@@ -208,22 +208,22 @@ namespace ceo190K {
 	}
 
 	/// <summary>DISMISSEVENTREMINDER: dismisses the reminder of an event.</summary>
-	internal class gIr : gIY {
+	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string eventId = w.nX("EventId");
 			if (AL.fM(eventId)) {
-				throw gVX.K("500", "Column {0} is required", "EventId");
+				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
 			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
 		}
 	}
 
 	/// <summary>FORWARDMAIL: forwards a message to recipients (ToRecipients, ';' between them) with a comment.</summary>
-	internal class gVE : gIY {
+	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string messageId = w.nX("MessageId");
 			if (AL.fM(messageId)) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
 			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
@@ -238,11 +238,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
-	internal class gIL : gIY {
+	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
 			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.tN(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
@@ -252,11 +252,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
-	internal class gIq : gIY {
+	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
-				throw gVX.K("500", "Column {0} is required", "MessageId");
+				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			g = w.nX("url") + O + owner + "/attachments";
 			f = "GET";

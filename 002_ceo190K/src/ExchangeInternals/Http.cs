@@ -11,8 +11,8 @@ namespace ceo190K {
 	/// authscheme, timeout, proxy_*): URL (lM), content type (xi), Accept (u), Authorization (xS),
 	/// connection id (xf), form encoding (xe), and "Name=Value" settings (xT).
 	/// </summary>
-	internal class Ij {
-		internal readonly IrX settings;
+	internal class HttpRequestSettings {
+		internal readonly OperationItem settings;
 		internal string url = "";
 		internal string contentType = "";
 		internal string accept = "";
@@ -21,10 +21,10 @@ namespace ceo190K {
 		internal string formEncoding = "URLENCODED";
 		internal string method = null;
 		internal readonly Dictionary<string, string> config = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-		internal readonly IOj headers = new IOj();
+		internal readonly OrderedNameMap headers = new OrderedNameMap();
 
-		public Ij(IrX settings) {
-			this.settings = settings ?? new IrX();
+		public HttpRequestSettings(OperationItem settings) {
+			this.settings = settings ?? new OperationItem();
 		}
 		public void lM(string value) { url = value ?? ""; }
 		public void xi(string value) { contentType = value ?? ""; }
@@ -51,29 +51,29 @@ namespace ceo190K {
 			headers.j(name, value);
 		}
 		/// <summary>The headers to send, by name.</summary>
-		public IOj Cy() { return headers; }
+		public OrderedNameMap Cy() { return headers; }
 		/// <summary>The URL.</summary>
 		public string sz() { return url; }
 	}
 
 	/// <summary>
-	/// One HTTP exchange built on Ij: r(body) sets the posted text, Q/D add form fields, y sends it;
+	/// One HTTP exchange built on HttpRequestSettings: r(body) sets the posted text, Q/D add form fields, y sends it;
 	/// M is the content type of the response, r() releases it.
 	/// </summary>
-	internal class IN {
-		internal readonly Ij settings;
+	internal class HttpExchange {
+		internal readonly HttpRequestSettings settings;
 		internal string body = null;
 		internal readonly List<KeyValuePair<string, object>> form = new List<KeyValuePair<string, object>>();
 		private string responseContentType = "";
 		private int statusCode = 0;
 		private string statusText = "";
-		private IE listener = null;
-		private readonly IOj responseHeaders = new IOj();
-		private readonly IOj cookies = new IOj();
+		private IResponseEvents listener = null;
+		private readonly OrderedNameMap responseHeaders = new OrderedNameMap();
+		private readonly OrderedNameMap cookies = new OrderedNameMap();
 		private string issuer = "";
 		private string subject = "";
 
-		public IN(Ij settings) {
+		public HttpExchange(HttpRequestSettings settings) {
 			this.settings = settings;
 		}
 		public void r(string value) { body = value; }
@@ -86,16 +86,16 @@ namespace ceo190K {
 		/// <summary>The status line of the response ("200 OK").</summary>
 		public string x() { return statusCode + (AL.fM(statusText) ? "" : " " + statusText); }
 		/// <summary>The headers of the response (lower-case names).</summary>
-		public IOj F() { return responseHeaders; }
+		public OrderedNameMap F() { return responseHeaders; }
 		/// <summary>The cookies the response set.</summary>
-		public IOj k() { return cookies; }
+		public OrderedNameMap k() { return cookies; }
 		/// <summary>The issuer and the subject of the server's certificate, or "".</summary>
 		public string S() { return issuer; }
 		public string L() { return subject; }
 		/// <summary>The body to send.</summary>
 		public string p() { return body ?? ""; }
 		/// <summary>Hands the response to a listener: its headers, then its body in chunks, then the end of the record.</summary>
-		public void S(IE responseListener) { listener = responseListener; }
+		public void S(IResponseEvents responseListener) { listener = responseListener; }
 		/// <summary>
 		/// Parses what the listener's decoder has taken so far: the readers behind the listener read
 		/// the text as it comes, so nothing waits here.
@@ -156,16 +156,16 @@ namespace ceo190K {
 			} catch (WebException ex) {
 				HttpWebResponse response = ex.Response as HttpWebResponse;
 				if (response == null) {
-					throw new Ab(ex);
+					throw new WrappedOperationException(ex);
 				}
 				string text = Read(response);
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
+				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
 			}
 		}
 
 		/// <summary>The message an error body carries at the request's message paths (messagepath#, with codepath#), else the body.</summary>
 		private string Error(string text) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			if (s.ns("messagepath") == 0) {
 				return text;
 			}
@@ -173,7 +173,7 @@ namespace ceo190K {
 			List<string> codes = new List<string>();
 			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.nX("messagepath#" + i));
 			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.nX("codepath#" + i));
-			string message = gL.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.Qb(messages.ToArray()), AL.Qb(codes.ToArray()), null);
+			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.Qb(messages.ToArray()), AL.Qb(codes.ToArray()), null);
 			return AL.fM(message) ? text : message;
 		}
 
@@ -216,14 +216,14 @@ namespace ceo190K {
 			catch (WebException ex) {
 				response = ex.Response as HttpWebResponse;
 				if (response == null) {
-					throw new Ab(ex);
+					throw new WrappedOperationException(ex);
 				}
 				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
 				string text = Read(response);
 				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
 					return text;
 				}
-				throw Vz.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
+				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
 			}
 			Take(response);
 			string result = Read(response);
@@ -271,7 +271,7 @@ namespace ceo190K {
 			}
 			foreach (string name in settings.headers.Keys()) {
 				string value = Convert.ToString(settings.headers.p(name));
-				if (ItW.I(name, "accept")) {
+				if (StringHelpers.I(name, "accept")) {
 					request.Accept = value;
 				} else {
 					request.Headers[name] = value;
@@ -329,7 +329,7 @@ namespace ceo190K {
 
 		/// <summary>Applies the authscheme of the settings: BASIC, DIGEST, NTLM, NEGOTIATE, OAUTH or NONE.</summary>
 		private void Authenticate(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string scheme = AL.tN(s.nX("authscheme"), "BASIC").ToUpperInvariant();
 			if (!AL.fM(settings.authorization)) {
 				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
@@ -361,7 +361,7 @@ namespace ceo190K {
 		/// accepted: "*" accepts any, else it is the SHA-1 thumbprint, the PEM text or a PEM file.
 		/// </summary>
 		private void Certificate(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string expected = AL.tN(s.nX("sslcert"), s.nX("sslservercert")).Trim();
 			if (AL.fM(expected)) {
 				return;
@@ -384,7 +384,7 @@ namespace ceo190K {
 		}
 
 		private void Proxy(HttpWebRequest request) {
-			IrX s = settings.settings;
+			OperationItem s = settings.settings;
 			string server = s.nX("proxy_server");
 			if (AL.fM(server)) {
 				return;
@@ -397,24 +397,24 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Runs an IN request and returns the response text (m, H, B) or bytes (T); T() gives the last text.</summary>
-	internal class Ir {
+	/// <summary>Runs an HttpExchange request and returns the response text (m, H, B) or bytes (T); T() gives the last text.</summary>
+	internal class HttpRequestRunner {
 		private string last = null;
 
-		public string m(IN request) {
+		public string m(HttpExchange request) {
 			return request.y();
 		}
-		public string H(IN request, string method) {
+		public string H(HttpExchange request, string method) {
 			request.settings.Method(method);
 			return last = request.y();
 		}
-		public byte[] T(IN request, string method) {
+		public byte[] T(HttpExchange request, string method) {
 			byte[] bytes = request.Bytes(method);
 			last = System.Text.Encoding.UTF8.GetString(bytes);
 			return bytes;
 		}
 		public string T() { return last; }
-		public string B(IN request, string method, string charset) {
+		public string B(HttpExchange request, string method, string charset) {
 			byte[] bytes = request.Bytes(method);
 			Encoding encoding = Encoding.UTF8;
 			if (!AL.fM(charset)) {
@@ -425,12 +425,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>An error with a code, thrown by the operations.</summary>
-	internal class bA : Exception {
+	internal class OperationException : Exception {
 		public readonly string Code;
-		public bA(string code, string message) : base(message) {
+		public OperationException(string code, string message) : base(message) {
 			Code = code;
 		}
-		public bA(string code, string message, Exception inner) : base(message, inner) {
+		public OperationException(string code, string message, Exception inner) : base(message, inner) {
 			Code = code;
 		}
 		/// <summary>The message.</summary>
@@ -440,15 +440,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>An operation failure wrapping the error that caused it.</summary>
-	internal class Ab : bA {
-		public Ab(string message) : base("", message) { }
-		public Ab(Exception inner) : base("", inner.Message, inner) { }
+	internal class WrappedOperationException : OperationException {
+		public WrappedOperationException(string message) : base("", message) { }
+		public WrappedOperationException(Exception inner) : base("", inner.Message, inner) { }
 	}
 
 	/// <summary>Builds coded errors from a format and its arguments.</summary>
-	internal static class Vz {
-		public static bA j(string code, string format, params object[] args) {
-			return new bA(code, string.Format(CultureInfo.InvariantCulture, format, args));
+	internal static class OperationErrors {
+		public static OperationException j(string code, string format, params object[] args) {
+			return new OperationException(code, string.Format(CultureInfo.InvariantCulture, format, args));
 		}
 	}
 }

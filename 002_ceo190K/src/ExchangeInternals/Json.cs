@@ -4,12 +4,12 @@ using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
-	/// A node of the JSON document the path writer Vt builds: a name, a value and a kind (w a string,
+	/// A node of the JSON document the path writer JsonPathWriter builds: a name, a value and a kind (w a string,
 	/// F a literal written as given, akk an object, Q an array), with its child nodes in order. K
 	/// writes the node: objects as {"name": value, ...}, arrays as [value, ...] (the names of an
 	/// array's entries are left out), strings quoted and escaped, literals as they are.
 	/// </summary>
-	internal class VC {
+	internal class JsonNode {
 		public static readonly int w = 1;
 		public static readonly int F = 2;
 		public static readonly int akk = 3;
@@ -18,17 +18,17 @@ namespace ceo190K {
 		private string name;
 		private string value;
 		private int kind;
-		private IOH children = new IOH();
+		private ObjectList children = new ObjectList();
 
-		public VC(string name, string value) : this(name, value, w) { }
+		public JsonNode(string name, string value) : this(name, value, w) { }
 
-		public VC(string name, string value, int kind) {
+		public JsonNode(string name, string value, int kind) {
 			this.name = name;
 			this.value = value;
 			this.kind = kind;
 		}
 
-		public VC(string name, int kind, IOH children) : this(name, "", kind) {
+		public JsonNode(string name, int kind, ObjectList children) : this(name, "", kind) {
 			this.children = children;
 		}
 
@@ -38,19 +38,19 @@ namespace ceo190K {
 		public void G(string newValue) { value = newValue; }
 		public int m() { return kind; }
 		public void f(int newKind) { kind = newKind; }
-		public IOH E() { return children; }
-		public VC Y(int index) { return (VC)children.B(index); }
-		public void D(VC child) { children.Add(child); }
-		public void r() { children = new IOH(); }
+		public ObjectList E() { return children; }
+		public JsonNode Y(int index) { return (JsonNode)children.B(index); }
+		public void D(JsonNode child) { children.Add(child); }
+		public void r() { children = new ObjectList(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
-		public void K(string indent, ItP builder, bool pretty) {
+		public void K(string indent, TextBuilder builder, bool pretty) {
 			bool container = kind == akk || kind == Q || children.u() > 0;
 			if (!container) {
 				if (value == null) {
 					builder.lq("null");
 				} else if (kind == F) {
-					// A literal list is built with a comma after every entry (gVr): the comma before its closing bracket goes.
+					// A literal list is built with a comma after every entry (GraphSendMailProcedure): the comma before its closing bracket goes.
 					builder.lq(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
 					builder.lq("\"").lq(AL.fv(value)).lq("\"");
@@ -61,7 +61,7 @@ namespace ceo190K {
 			string inner = indent + "  ";
 			builder.lq(array ? "[" : "{");
 			for (int i = 0; i < children.u(); i++) {
-				VC child = Y(i);
+				JsonNode child = Y(i);
 				builder.lq(i > 0 ? "," : "");
 				if (pretty) {
 					builder.lq("\n").lq(inner);

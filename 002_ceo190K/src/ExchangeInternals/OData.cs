@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The request builder of the OData layer: the column helpers its query translator calls.
 	/// </summary>
-	internal partial class VtN {
+	internal partial class ODataRequestBuilder {
 		/// <summary>The name the service gives a column (its internal column name, else its name).</summary>
 		public static string m(ColumnInfo column) {
 			string name = "";
@@ -26,7 +26,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Adds an item to a comma list once (seen keeps the items added; null adds always).</summary>
-		public static void V(string item, ItP builder, INb<string> seen) {
+		public static void V(string item, TextBuilder builder, SimpleList<string> seen) {
 			if (seen != null && seen.Contains(item)) {
 				return;
 			}
@@ -41,15 +41,15 @@ namespace ceo190K {
 
 		/// <summary>The EDM type of a data type.</summary>
 		public static string j(int dataType) {
-			return VjA.S(dataType);
+			return EdmTypes.S(dataType);
 		}
 	}
 
 	/// <summary>The EDM types of the engine's data types.</summary>
-	internal static class VjA {
+	internal static class EdmTypes {
 		/// <summary>The EDM type of a SQL type name.</summary>
 		public static string p(string typeName) {
-			return S(dm.A(typeName));
+			return S(DataTypeNames.A(typeName));
 		}
 
 		/// <summary>The EDM type of a data type.</summary>
@@ -97,7 +97,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Writes values as OData URL literals, by EDM type and protocol version.</summary>
-	internal static class gEd {
+	internal static class ODataLiterals {
 		public static string H(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue) {
 			return T(type, value, odataVersion, paramPrefix, useUTC, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat, encodeValue, false);
 		}
@@ -109,7 +109,7 @@ namespace ceo190K {
 		/// </summary>
 		public static string T(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue, bool isKey) {
 			type = (type ?? "").ToLower();
-			if (type.IndexOf("edm.") > 0) type = ItW.V(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = StringHelpers.V(type, type.IndexOf("edm."));
 
 			if (value == null) {
 				value = "null";
@@ -172,10 +172,10 @@ namespace ceo190K {
 		/// An entity as an Atom entry: its id, edit link, category (namespace.type) and its properties
 		/// (the value each column is to write), leaving out the key on an update.
 		/// </summary>
-		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
+		public static string Y(string entry, string editLink, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat, string requestType) {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
-			ItP props = new ItP();
-			foreach (Vzz property in Ordered(properties, requestType)) {
+			TextBuilder props = new TextBuilder();
+			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
@@ -189,24 +189,24 @@ namespace ceo190K {
 		/// An entity as a JSON object: its type annotation (unless excluded), its id, and its properties,
 		/// leaving out the key on an update; metadata text, when given, closes the object.
 		/// </summary>
-		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, INq<string, Vzz> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
-			ItP props = new ItP();
+		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
+			TextBuilder props = new TextBuilder();
 			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
 				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
 			}
 			if (!AL.fM(entry)) {
 				props.lq((props.T() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
 			}
-			foreach (Vzz property in Ordered(properties, requestType)) {
+			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.lq((props.T() > 0 ? "," : "") + "\r\n").lq(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
-		private static List<Vzz> Ordered(INq<string, Vzz> properties, string requestType) {
-			List<Vzz> list = new List<Vzz>();
+		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
+			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
-				Vzz property = properties.E((string)key);
+				ODataColumn property = properties.E((string)key);
 				if (!(AL.tS(requestType, "update") && property.IsKey)) {
 					list.Add(property);
 				}
@@ -231,10 +231,10 @@ namespace ceo190K {
 			return Date(value, false).ToString(Net(pattern), CultureInfo.InvariantCulture);
 		}
 
-		private static string Json(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+		private static string Json(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string name = indent + Quote(property.f) + ": ";
 			if (property.T != null && property.T.Count > 0) {
-				ItP children = new ItP();
+				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
 					children.lq(children.T() > 0 ? ",\r\n" : "").lq(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
@@ -260,10 +260,10 @@ namespace ceo190K {
 			return name + Quote(value);
 		}
 
-		private static string Xml(Vzz property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
+		private static string Xml(ODataColumn property, string indent, double version, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
 			string type = property.h ?? "";
 			if (property.T != null && property.T.Count > 0) {
-				ItP children = new ItP();
+				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
 					children.lq(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}

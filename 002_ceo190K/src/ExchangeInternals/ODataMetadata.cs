@@ -4,18 +4,18 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
-	internal static partial class ms {
-		private static Nb Connection(IKd context) {
-			return (Nb)context.nn("connection");
+	internal static partial class QueryHelpers {
+		private static ExchangeDataConnection Connection(OperationContext context) {
+			return (ExchangeDataConnection)context.nn("connection");
 		}
 
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
 		public static TableInfo p(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
 			foreach (TableInfo info in connection.GetTables(catalog, schema, null)) {
-				if (ItW.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.I(info.GetTableName(), table)) return info;
 			}
 			foreach (TableInfo info in connection.GetViews(catalog, schema, null)) {
-				if (ItW.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.I(info.GetTableName(), table)) return info;
 			}
 			if (strict) {
 				throw ODataResources.CreateError("ODataQuery", "Unable to find the table {0}.", table);
@@ -23,8 +23,8 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static TableInfo Y(IKd context, string table, bool strict) {
-			Nb connection = Connection(context);
+		public static TableInfo Y(OperationContext context, string table, bool strict) {
+			ExchangeDataConnection connection = Connection(context);
 			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
 		}
 
@@ -33,20 +33,20 @@ namespace ceo190K {
 			return connection.GetColumns(null, null, table);
 		}
 
-		public static CP p(IDataConnection connection, string table) {
-			return new CP(j(connection, table));
+		public static TableColumns p(IDataConnection connection, string table) {
+			return new TableColumns(j(connection, table));
 		}
 
-		public static CP u(IDataConnection connection, string catalog, string schema, string table) {
-			return new CP(connection.GetColumns(catalog, schema, table));
+		public static TableColumns u(IDataConnection connection, string catalog, string schema, string table) {
+			return new TableColumns(connection.GetColumns(catalog, schema, table));
 		}
 
-		public static ColumnInfo[] X(IKd context, string catalog, string schema, string table) {
+		public static ColumnInfo[] X(OperationContext context, string catalog, string schema, string table) {
 			return Connection(context).GetColumns(catalog, schema, table);
 		}
 
-		public static CP J(IKd context, string catalog, string schema, string table) {
-			return new CP(X(context, catalog, schema, table));
+		public static TableColumns J(OperationContext context, string catalog, string schema, string table) {
+			return new TableColumns(X(context, catalog, schema, table));
 		}
 
 		/// <summary>The value the criteria gives a column (column = value), or null.</summary>
@@ -61,7 +61,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The values the criteria gives a column (= or IN).</summary>
-		public static void D(SqlConditionNode criteria, INb<string> values, string column) {
+		public static void D(SqlConditionNode criteria, SimpleList<string> values, string column) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
 					values.Add(value.Evaluate().GetValueAsString(null));
@@ -70,8 +70,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
-		public static void TG(IrX row, SqlCollection<SqlColumn> columns) {
-			IOj places = row.nc();
+		public static void TG(OperationItem row, SqlCollection<SqlColumn> columns) {
+			OrderedNameMap places = row.nc();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {
 				if (!(column is SqlFormulaColumn)) continue;
@@ -85,7 +85,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Takes the token of the next page of a query.</summary>
-	internal interface LV {
+	internal interface INextPageSink {
 		void UM(string token);
 	}
 
@@ -93,7 +93,7 @@ namespace ceo190K {
 	/// A page provider that pages by offset ("size|cdataoffset=offset" tokens): Q says whether
 	/// it has started, r sets the page size, UM takes the next token.
 	/// </summary>
-	internal class LO : LV {
+	internal class OffsetPageProvider : INextPageSink {
 		internal bool started = false;
 		internal int size = 1000;
 		internal string token = null;
@@ -116,15 +116,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>A page provider that follows the service's next links one after the other.</summary>
-	internal class Fs : LV {
+	internal class NextLinkPageProvider : INextPageSink {
 		internal string token = null;
 		public void UM(string next) { token = next; }
 	}
 
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
-	internal class Vjz : VjX, IW {
-		public void R(IKd context) {
-			this.C = new Vzt(context);
+	internal class ODataGetOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
 			this.H(context);
 			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
 		}
@@ -145,7 +145,7 @@ namespace ceo190K {
 			SqlCollection<SqlColumn> found = new SqlCollection<SqlColumn>();
 			if (statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
-					if (ItW.I(column.GetColumnName(), name) || (!AL.fM(alias) && ItW.I(column.GetColumnName(), alias))) {
+					if (StringHelpers.I(column.GetColumnName(), name) || (!AL.fM(alias) && StringHelpers.I(column.GetColumnName(), alias))) {
 						found.Add(column);
 					}
 				}
@@ -155,12 +155,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The Graph settings of a connection: gIF.E gives the column of a table that refers to its
-	/// parent (References), gIF.I gives the input the access token (OAuthAccessToken, else one got
-	/// with the refresh token); gIK.r says whether the connection signs in as an application, with
+	/// The Graph settings of a connection: GraphHelpers.E gives the column of a table that refers to its
+	/// parent (References), GraphHelpers.I gives the input the access token (OAuthAccessToken, else one got
+	/// with the refresh token); GraphSignIn.r says whether the connection signs in as an application, with
 	/// no signed-in user (me).
 	/// </summary>
-	internal static partial class gIF {
+	internal static partial class GraphHelpers {
 		public static ColumnInfo E(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
 				if (!AL.fM(column.GetExtraInfo("References"))) {
@@ -170,19 +170,19 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static void I(IrX input) {
+		public static void I(OperationItem input) {
 			if (!AL.fM(input.nX("oauthaccesstoken"))) {
 				return;
 			}
 			if (!AL.fM(input.nX("OAuthRefreshToken")) && !AL.fM(input.nX("OAuthAccessTokenUrl"))) {
-				IrX grant = new IrX();
+				OperationItem grant = new OperationItem();
 				AL.OW(input, grant, true);
 				grant.yc("granttype", "REFRESH");
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));
-				IKd context = new IKd(grant);
-				new Vzb().R(context);
-				IrX[] token = context.Published();
+				OperationContext context = new OperationContext(grant);
+				new OAuthAccessTokenOperation().R(context);
+				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
 					input.yc("oauthaccesstoken", token[0].nX("OAuthAccessToken"));
 				}
@@ -190,32 +190,32 @@ namespace ceo190K {
 		}
 	}
 
-	internal static class gIK {
+	internal static class GraphSignIn {
 		public static bool r(IDataConnection connection) {
 			return AL.tS(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.tS(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
 		}
 	}
 
 	/// <summary>A source of bytes to send (a file).</summary>
-	internal interface ILt {
+	internal interface IByteSource {
 		Stream Open();
 	}
 
 	/// <summary>A file to send.</summary>
-	internal sealed class ItH : ILt {
+	internal sealed class FileByteSource : IByteSource {
 		private readonly string path;
-		public ItH(string path) { this.path = path; }
+		public FileByteSource(string path) { this.path = path; }
 		public Stream Open() { return File.OpenRead(path); }
 	}
 
 	internal static partial class AL {
 		/// <summary>A file an operation names, as a source of bytes.</summary>
-		public static ILt A(IKd context, string path) {
-			return new ItH(path);
+		public static IByteSource A(OperationContext context, string path) {
+			return new FileByteSource(path);
 		}
 
 		/// <summary>All the bytes of a source.</summary>
-		public static byte[] T(ILt source) {
+		public static byte[] T(IByteSource source) {
 			using (Stream stream = source.Open())
 			using (MemoryStream copy = new MemoryStream()) {
 				stream.CopyTo(copy);
@@ -229,9 +229,9 @@ namespace ceo190K {
 		}
 	}
 
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>The values an = or IN on the column gives in the criteria (at most max).</summary>
-		public static void H(SqlConditionNode criteria, INb<string> values, string column, int max) {
+		public static void H(SqlConditionNode criteria, SimpleList<string> values, string column, int max) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (max >= 0 && values.Count >= max) return;
 				if (value != null && value.IsEvaluatable()) {

@@ -5,12 +5,12 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The OData layer's list: the part's list (INb) with the members its callers use: V counts,
+	/// The OData layer's list: the part's list (SimpleList) with the members its callers use: V counts,
 	/// H and j read an entry, W the last entry, Y inserts at a place, Sort takes an untyped comparer.
 	/// </summary>
-	internal class IOY<T> : INb<T> {
-		public IOY() { }
-		public IOY(int capacity) { Capacity = capacity; }
+	internal class ODataList<T> : SimpleList<T> {
+		public ODataList() { }
+		public ODataList(int capacity) { Capacity = capacity; }
 		public int V() { return Count; }
 		public T H(int index) { return this[index]; }
 		public T j(int index) { return this[index]; }
@@ -25,23 +25,23 @@ namespace ceo190K {
 	/// in the key (D), required (a), a collection (P), its enum members (E), its complex or enum
 	/// type (t) and the navigation that refers to it (d). As a comparer it orders by name.
 	/// </summary>
-	internal class gEm : IComparer {
+	internal class EdmProperty : IComparer {
 		public string u = "";
 		public string e = "";
 		public bool T = true;
 		public string w = "";
 		public int x = -1;
 		public int U = -1;
-		public INq<string, string> M = new INq<string, string>();
+		public TypedHashtable<string, string> M = new TypedHashtable<string, string>();
 		public bool D = false;
 		public bool a = false;
 		public bool P = false;
-		public IOY<VzN> E = null;
-		public VzC t = null;
-		public VzO d = null;
+		public ODataList<EdmAnnotation> E = null;
+		public EdmComplexType t = null;
+		public EdmNavigationProperty d = null;
 
 		public int Compare(object first, object second) {
-			return String.Compare(((gEm)first).u, ((gEm)second).u, StringComparison.OrdinalIgnoreCase);
+			return String.Compare(((EdmProperty)first).u, ((EdmProperty)second).u, StringComparison.OrdinalIgnoreCase);
 		}
 	}
 
@@ -50,26 +50,26 @@ namespace ceo190K {
 	/// (C, M), their names (J, u), the property and the property it refers to (p, F), and the
 	/// association it belongs to (Q).
 	/// </summary>
-	internal class gEP {
+	internal class EdmReferentialConstraint {
 		public string C = "";
 		public string M = "";
 		public string J = "";
 		public string u = "";
 		public string p = "";
 		public string F = "";
-		public Vzm Q = null;
+		public EdmAssociation Q = null;
 
-		public gEP() { }
-		public gEP(Vzm association) { Q = association; }
+		public EdmReferentialConstraint() { }
+		public EdmReferentialConstraint(EdmAssociation association) { Q = association; }
 	}
 
 	/// <summary>The message table of a layer: v gives a message in a language.</summary>
-	internal interface IP {
+	internal interface IMessageTable {
 		string v(string language, string message);
 	}
 
 	/// <summary>The events of an HTTP response: its headers (M) and its body as byte chunks (c, type 1).</summary>
-	internal interface IE {
+	internal interface IResponseEvents {
 		void M(string name, string value);
 		void c(int type, long position, int length, byte[] buffer);
 	}
@@ -79,7 +79,7 @@ namespace ceo190K {
 		void q(int index);
 	}
 
-	/// <summary>Takes decoded characters (from AC).</summary>
+	/// <summary>Takes decoded characters (from CharsetDecoder).</summary>
 	internal interface bL {
 		void s(char[] buffer, int start, int length);
 	}
@@ -89,12 +89,12 @@ namespace ceo190K {
 	/// version (aU), whether to add the headers to the output (aO) from which response (ae) and URL
 	/// (gz), the text in chunks (te); ga tells whether it has read all it wants, gg finishes a record.
 	/// </summary>
-	internal interface Vzr {
+	internal interface IResponseReader {
 		void at(string charset);
 		void ai(string contentType);
 		void aU(string version);
 		void aO(bool value);
-		void ae(IN response);
+		void ae(HttpExchange response);
 		void gz(string url);
 		bool ga();
 		void gg();
@@ -102,11 +102,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
-	internal class AC {
+	internal class CharsetDecoder {
 		private readonly Decoder decoder;
 		private readonly bL sink;
 
-		public AC(string charset, bL sink) {
+		public CharsetDecoder(string charset, bL sink) {
 			Encoding encoding;
 			try {
 				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));
@@ -130,11 +130,11 @@ namespace ceo190K {
 	/// An operation of a session-based service: n sends a body to a URL with the connection's
 	/// settings; T keeps the last response, whose cookies (T.k()) later calls read.
 	/// </summary>
-	internal class Vzs {
-		protected internal IN T = null;
+	internal class SessionOperationBase {
+		protected internal HttpExchange T = null;
 
-		protected internal string n(IKd context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
-			Ij request = new Ij(context.qa());
+		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
+			HttpRequestSettings request = new HttpRequestSettings(context.qa());
 			request.lM(url);
 			request.Method(method);
 			request.xi(AL.tN(contentType, "application/json"));
@@ -142,9 +142,9 @@ namespace ceo190K {
 			if (!AL.fM(context.nU("cookies"))) {
 				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
 			}
-			T = new IN(request);
+			T = new HttpExchange(request);
 			T.r(body);
-			return new Ir().m(T);
+			return new HttpRequestRunner().m(T);
 		}
 	}
 
@@ -152,7 +152,7 @@ namespace ceo190K {
 	/// What a service's metadata says it supports: its OData version (n), $apply with aggregate (P),
 	/// filter (T) and groupby (b) transformations, and search (d).
 	/// </summary>
-	internal class gEX {
+	internal class ODataCapabilities {
 		public string n = null;
 		public bool P = false;
 		public bool T = false;
@@ -161,8 +161,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>A sent request: its HTTP exchange (L) and the body read as bytes (g) or as text (F).</summary>
-	internal class Vzj {
-		public IN L = null;
+	internal class SentRequest {
+		public HttpExchange L = null;
 		public byte[] g = null;
 		public string F = null;
 	}

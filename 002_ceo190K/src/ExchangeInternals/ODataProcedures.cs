@@ -4,22 +4,22 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>
 	/// Lists the entity sets and singletons of an OData service as tables (the service document read
-	/// by Vjt): each becomes a table with its real name, href, kind and content type; the service's
+	/// by ODataServiceDocumentOperation): each becomes a table with its real name, href, kind and content type; the service's
 	/// headers give the connection its CSRF token and OData version.
 	/// </summary>
-	internal class Vjb : VtN, IW, HV {
+	internal class ODataEntityLister : ODataRequestBuilder, IOperation, IItemSink {
 		private string entityBaseUrl;
-		protected internal INb<string> seenNames = new INb<string>();
+		protected internal SimpleList<string> seenNames = new SimpleList<string>();
 		internal bool useSimpleNames = false;
 		internal bool allowResourceUrl = false;
 		internal string contentType = "";
 
-		public void R(IKd context) {
+		public void R(OperationContext context) {
 			L(context);
 			K(context);
 		}
 
-		public void K(IKd context) {
+		public void K(OperationContext context) {
 			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);
@@ -32,14 +32,14 @@ namespace ceo190K {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");
 			}
-			context.ci(new Vjt(), w, this);
+			context.ci(new ODataServiceDocumentOperation(), w, this);
 		}
 
 		public string c() {
 			return "<mirorel:info desc='Lists the entities in OData.'><input name='*' desc='There may be several inputs.' /><output name='TableName' desc='The name of the item.' /><output name='other:TableHref' desc='The URL to the item.' /><output name='other:TableKind' desc='The kind of item.' /></mirorel:info>";
 		}
 
-		public virtual void Ut(IrX row) {
+		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
 			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.tS(dataFormat, "AUTO"))) {
 				contentType = row.nX("contenttype");
@@ -77,12 +77,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>Splits a query into one query per value of a column (the QuerySlicer of a schema).</summary>
-	internal interface Ls {
-		SQLQuery[] cd(Nb connection, SQLQuery query);
+	internal interface IQuerySlicer {
+		SQLQuery[] cd(ExchangeDataConnection connection, SQLQuery query);
 	}
 
 	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>
-	internal class gIP : gVY {
+	internal class EwsQuerySlicer : QuerySlicerBase {
 		public override void gk() {
 			m.tk("folders", new string[] { "ParentFolderId" });
 		}
@@ -92,8 +92,8 @@ namespace ceo190K {
 	/// The options of each schema (ProviderOptionsExtensionClass): Initialize registers a builder per
 	/// schema name (j), yq names the connection's schema, Options gives the options of that schema.
 	/// </summary>
-	internal class rt {
-		private readonly INq<string, DbOptionBuilder> schemas = new INq<string, DbOptionBuilder>();
+	internal class ProviderOptionsExtension {
+		private readonly TypedHashtable<string, DbOptionBuilder> schemas = new TypedHashtable<string, DbOptionBuilder>();
 		private IDataConnection connection;
 
 		public virtual void Initialize() { }

@@ -11,17 +11,17 @@ namespace ceo190K {
 	/// date formats f, I and Q, the OData version W); it builds key predicates (l) and publishes each
 	/// row a response gave (i) under the names of the table's columns (o).
 	/// </summary>
-	internal partial class VtN {
-		protected internal IKd dcy = null;
-		protected internal IrX w = null;
-		protected internal Nb ddd = null;
+	internal partial class ODataRequestBuilder {
+		protected internal OperationContext dcy = null;
+		protected internal OperationItem w = null;
+		protected internal ExchangeDataConnection ddd = null;
 		protected internal string X = "";
 		protected internal bool dda = false;
 		protected internal bool ddb = true;
 		protected internal bool q = true;
 		protected internal bool ddl = false;
 		protected internal string ddg = null;
-		/// <summary>Whether the query translator sends the whole criteria of a navigation (Vjs.Pm).</summary>
+		/// <summary>Whether the query translator sends the whole criteria of a navigation (ODataQueryTranslator.Pm).</summary>
 		protected internal bool ddj = false;
 		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
 		protected internal bool dcz = false;
@@ -31,12 +31,12 @@ namespace ceo190K {
 		private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
 		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
 
-		protected internal void L(IKd context) {
+		protected internal void L(OperationContext context) {
 			dcy = context;
-			w = new IrX();
+			w = new OperationItem();
 			AL.OW(context.qa(), w, false);
-			AL.Oh(w, gEE.r, gEE.g);
-			ddd = (Nb)context.nn("connection");
+			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
+			ddd = (ExchangeDataConnection)context.nn("connection");
 			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
 			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
 			if (!AL.fM(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
@@ -71,7 +71,7 @@ namespace ceo190K {
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");
 			if (!AL.fM(version)) return version;
 			string source = AL.tN(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
-			version = gEb.r(source);
+			version = ODataMetadataParser.r(source);
 			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
 		}
 
@@ -79,12 +79,12 @@ namespace ceo190K {
 			return AL.T(GetODataVersion(), 3, CultureInfo.InvariantCulture);
 		}
 
-		protected internal void S(IrX state) {
+		protected internal void S(OperationItem state) {
 			state.yh("odataversion", GetODataVersion());
 		}
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
-		protected internal void T(IrX state, TableInfo table) {
+		protected internal void T(OperationItem state, TableInfo table) {
 			string format = AL.tN(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
 			if (!AL.fM(format)) {
 				state.yh("format", format);
@@ -95,8 +95,8 @@ namespace ceo190K {
 		/// The key predicate of an entity: with id URLs the row's id; else href(key) or
 		/// href(name=key,...) of the key columns, their values from the row or the value given.
 		/// </summary>
-		protected internal virtual string l(INq<string, Vzz> columns, TableInfo table, double version, bool ignoreId, IrX row, string value) {
-			ItP builder = new ItP();
+		protected internal virtual string l(TypedHashtable<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
+			TextBuilder builder = new TextBuilder();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
 				return row.nX("id");
@@ -104,14 +104,14 @@ namespace ceo190K {
 			List<string[]> keys = new List<string[]>();
 			if (columns != null) {
 				foreach (object key in columns.Keys) {
-					Vzz column = columns.E((string)key);
+					ODataColumn column = columns.E((string)key);
 					if (!column.IsKey) continue;
 					string name = AL.tN(column.f, column.A);
 					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
 					keys.Add(new string[] { name, AL.tN(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
-				foreach (ColumnInfo column in ms.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+				foreach (ColumnInfo column in QueryHelpers.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
 					if (!AL.tH(column.GetExtraInfo("other:internalkey"), false)) continue;
 					string name = AL.tN(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
 					keys.Add(new string[] { name, AL.tN(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
@@ -119,7 +119,7 @@ namespace ceo190K {
 			}
 			foreach (string[] key in keys) {
 				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
-				string literal = gEd.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
+				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
 				builder.lq(builder.T() == 0 ? href + "(" : ",");
 				builder.lq(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
 			}
@@ -134,18 +134,18 @@ namespace ceo190K {
 		/// (aliases; on the last row, as the rows share their column places), the server's dates in
 		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
 		/// </summary>
-		protected internal virtual void i(IrX row, bool remap, INq<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, INq<string, string> extras, INb<string> dateTimeColumns) {
-			IrX output = dcy.qX();
+		protected internal virtual void i(OperationItem row, bool remap, TypedHashtable<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, TypedHashtable<string, string> extras, SimpleList<string> dateTimeColumns) {
+			OperationItem output = dcy.qX();
 			if (row.ne()) {
 				output.nv(true);
-				output.nk((IOj)row.nc());
-				output.nz((IOH)row.nt());
+				output.nk((OrderedNameMap)row.nc());
+				output.nz((ObjectList)row.nt());
 			} else {
 				foreach (string name in row.nO()) {
 					output.yc(name, row.nX(name));
 				}
 			}
-			IOj places = (IOj)output.nc();
+			OrderedNameMap places = (OrderedNameMap)output.nc();
 			if (remap && places != null) {
 				foreach (object entry in aliases.Keys) {
 					string key = (string)entry;
@@ -176,7 +176,7 @@ namespace ceo190K {
 				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
-					((IOH)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+					((ObjectList)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
@@ -191,8 +191,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>The names a response gives the table's columns (their internal names, '.' and '/' as '_', lower case), with the column each stands for; the ETag as etag.</summary>
-		public virtual INq<string, string> o(ColumnInfo[] columns, bool skipEtag) {
-			INq<string, string> aliases = new INq<string, string>();
+		public virtual TypedHashtable<string, string> o(ColumnInfo[] columns, bool skipEtag) {
+			TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
 			if (ddb) {
 				aliases.tk("_@etag", "etag");
 				aliases.tk("entry:entry_etag", "etag");
@@ -202,7 +202,7 @@ namespace ceo190K {
 				string name = column.GetExtraInfo("other:internalcolumnname");
 				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.tH(column.GetExtraInfo("other:isnavigation"), false)) continue;
 				name = name.Replace(".", "_").Replace("/", "_");
-				if (ItW.I(name, column.GetColumnName())) continue;
+				if (StringHelpers.I(name, column.GetColumnName())) continue;
 				name = name.ToLower();
 				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
 				aliases.tk(name, column.GetColumnName().ToLower());
@@ -212,18 +212,18 @@ namespace ceo190K {
 
 		/// <summary>The SQL type name of a data type.</summary>
 		public static string Q(int dataType) {
-			return dm.tz(dataType);
+			return DataTypeNames.tz(dataType);
 		}
 
 		/// <summary>A name cut to 127 characters.</summary>
 		public static string bL(string text) {
-			return text.Length <= 127 ? text : ItW.V(text, 0, 127);
+			return text.Length <= 127 ? text : StringHelpers.V(text, 0, 127);
 		}
 
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
-		public static string A(string baseUrl, string tableName, IKd context, bool strict) {
+		public static string A(string baseUrl, string tableName, OperationContext context, bool strict) {
 			string url = baseUrl + tableName;
-			TableInfo table = ms.Y(context, tableName, strict);
+			TableInfo table = QueryHelpers.Y(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
 			if (!AL.fM(href)) {
 				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;
@@ -235,17 +235,17 @@ namespace ceo190K {
 		/// Whether a navigation query lacks the key of its parent (so the parent's set is read with
 		/// $expand): each parent key column goes into keys; without SupportsExpand a missing key is an error.
 		/// </summary>
-		public static bool N(ColumnInfo[] columns, IDataConnection connection, INq<string, Vzz> keys, SqlQueryStatement statement, bool enabled) {
+		public static bool N(ColumnInfo[] columns, IDataConnection connection, TypedHashtable<string, ODataColumn> keys, SqlQueryStatement statement, bool enabled) {
 			if (!enabled) {
 				return false;
 			}
 			bool supportsExpand = AL.tH(connection.GetConnectionProperty("SupportsExpand"), true);
 			foreach (ColumnInfo column in columns) {
 				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
-				Vzz key = new Vzz(column);
+				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
 				keys.tk(key.Name, key);
-				if (AL.fM(ms.Tv(statement.GetCriteria(), key.Name))) {
+				if (AL.fM(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
 					}
@@ -256,13 +256,13 @@ namespace ceo190K {
 		}
 
 		/// <summary>The next page a response names in its headers (the request's header names and values, as name=value on the full URL).</summary>
-		public static string L(IrX request, IrX response) {
-			ItP query = new ItP();
+		public static string L(OperationItem request, OperationItem response) {
+			TextBuilder query = new TextBuilder();
 			string url = "";
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
 				string responseValue = response.nX("responseheader:value#" + r);
 				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
-					if (!ItW.I(responseValue, request.nX("odata:header_name#" + h))) continue;
+					if (!StringHelpers.I(responseValue, request.nX("odata:header_name#" + h))) continue;
 					string headerValue = request.nX("odata:header_value#" + h);
 					if (AL.fM(headerValue)) {
 						query.E(0);
@@ -274,7 +274,7 @@ namespace ceo190K {
 			if (query.T() > 0) {
 				url = request.nX("fullurl");
 				string first = response.nX("responseheader:name#1");
-				if (url.Contains(first)) url = ItW.V(url, 0, url.IndexOf(first));
+				if (url.Contains(first)) url = StringHelpers.V(url, 0, url.IndexOf(first));
 				if (!url.EndsWith("?") && !url.EndsWith("&")) url += url.Contains("?") ? "&" : "?";
 				url += query.ToString();
 			}
@@ -282,34 +282,34 @@ namespace ceo190K {
 		}
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
-		public static void S(bool refresh, Nb connection, IrX response) {
+		public static void S(bool refresh, ExchangeDataConnection connection, OperationItem response) {
 			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
 				return;
 			}
 			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
 				string name = response.nX("odata:header_name#" + index);
 				string value = response.nX("odata:header_value#" + index);
-				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && ItW.I(name, "X-CSRF-Token")) {
+				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.I(name, "X-CSRF-Token")) {
 					connection.SetConnectionProperty("_sapcsrftoken", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && ItW.I(name, "cookies")) {
+				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.I(name, "cookies")) {
 					connection.SetConnectionProperty("_sapcookie", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (ItW.I(name, "OData-Version") || ItW.I(name, "DataServiceVersion"))) {
-					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? ItW.V(value, 0, value.IndexOf(';')) : value);
+				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion"))) {
+					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.V(value, 0, value.IndexOf(';')) : value);
 				}
 			}
 		}
 
 		/// <summary>The entity type of a name in a schema (by namespace or alias).</summary>
-		public static VzX Z(gEs schema, string name) {
+		public static EdmEntityType Z(EdmSchema schema, string name) {
 			if (schema.B.ContainsKey(name)) {
 				return schema.B.E(name);
 			}
 			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
-				string shortName = ItW.V(name, schema.C.Length + 1);
+				string shortName = StringHelpers.V(name, schema.C.Length + 1);
 				return schema.B.E(schema.I + "." + shortName);
 			}
 			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
-				string shortName = ItW.V(name, schema.I.Length + 1);
+				string shortName = StringHelpers.V(name, schema.I.Length + 1);
 				return AL.fM(schema.C) ? null : schema.B.E(schema.C + "." + shortName);
 			}
 			return null;

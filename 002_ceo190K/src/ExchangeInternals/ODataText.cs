@@ -100,7 +100,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
-		public static void Oh(IrX input, string[] messagePaths, string[] codePaths) {
+		public static void Oh(OperationItem input, string[] messagePaths, string[] codePaths) {
 			if (input.ns("messagepath") > 0) {
 				return;
 			}
@@ -110,36 +110,36 @@ namespace ceo190K {
 	}
 
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
-	internal static class bEK {
+	internal static class YesNoSetting {
 		public static bool E(string value) {
 			return AL.tH(value, false);
 		}
 	}
 
 	/// <summary>A log file: I opens it, u appends a message of a verbosity level.</summary>
-	internal sealed class bI {
+	internal sealed class LogFile {
 		private readonly string path;
-		private bI(string path) { this.path = path; }
-		public static bI I(string path) { return new bI(path); }
+		private LogFile(string path) { this.path = path; }
+		public static LogFile I(string path) { return new LogFile(path); }
 		public void u(int level, string message) {
 			File.AppendAllText(path, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + message + Environment.NewLine);
 		}
 	}
 
 	/// <summary>The entity a key or id names is not there.</summary>
-	internal class LK : bA {
-		public LK(string message) : base("404", message) { }
+	internal class EntityNotFoundException : OperationException {
+		public EntityNotFoundException(string message) : base("404", message) { }
 	}
 
 	/// <summary>The return type of a function or action: its entity set (m), entity set path (g) and type (l).</summary>
-	internal class gEC {
+	internal class EdmReturnType {
 		public string m = "";
 		public string g = "";
 		public string l = "";
 	}
 
 	/// <summary>The parts of a multipart (batch) response: m takes the body, T() splits it, p counts, T(i) gives a part.</summary>
-	internal class bEI {
+	internal class MultipartParts {
 		private string body = "";
 		private readonly List<string> parts = new List<string>();
 
@@ -161,7 +161,7 @@ namespace ceo190K {
 				int nested = text.IndexOf("boundary=", StringComparison.OrdinalIgnoreCase);
 				if (nested >= 0 && text.IndexOf("multipart/mixed", StringComparison.OrdinalIgnoreCase) >= 0) {
 					int start = text.IndexOf("\r\n\r\n", StringComparison.Ordinal);
-					bEI inner = new bEI();
+					MultipartParts inner = new MultipartParts();
 					inner.m(start < 0 ? "" : text.Substring(start + 4));
 					inner.T();
 					parts.AddRange(inner.parts);
@@ -179,7 +179,7 @@ namespace ceo190K {
 	/// Finds the error a response body carries: the first of the message paths (a comma list) that
 	/// is in the JSON (/json/...) or XML body, with the code of the first code path present.
 	/// </summary>
-	internal static class gL {
+	internal static class ResponseErrors {
 		public static string l(string content, string format, string messagePrefix, string codePrefix, string messagePaths, string codePaths, string status) {
 			Dictionary<string, string> values = Values(content, format);
 			string message = First(values, messagePaths);
@@ -211,7 +211,7 @@ namespace ceo190K {
 				} catch (ArgumentException) {
 				}
 			} else {
-				bEb xml = new bEb();
+				XmlEventReader xml = new XmlEventReader();
 				xml.JG(content);
 				foreach (string path in new string[] { "/error/message", "/error/innererror/message", "/entry/content/properties/error/message", "/entry/content/properties/error/innererror/message", "/feed/error/message", "/feed/error/innererror/message", "/error/code", "/error/innererror/code", "/error/error_code" }) {
 					if (xml.JQ(path)) {
@@ -239,7 +239,7 @@ namespace ceo190K {
 	/// The OAuth settings of a request: the access token (and secret), the client (consumer) id and
 	/// secret, the OAuth version, and for a 1.0 signature the content type and body sent.
 	/// </summary>
-	internal class gEO {
+	internal class OAuthRequestSettings {
 		internal string version = "2.0";
 		internal string token = "";
 		internal string tokenSecret = "";
@@ -249,8 +249,8 @@ namespace ceo190K {
 		internal string body = "";
 
 		/// <summary>The OAuth settings of an input item.</summary>
-		public static gEO jk(IrX settings) {
-			gEO oauth = new gEO();
+		public static OAuthRequestSettings jk(OperationItem settings) {
+			OAuthRequestSettings oauth = new OAuthRequestSettings();
 			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
 			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
 			oauth.tokenSecret = AL.tN(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
@@ -260,12 +260,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>The OAuth settings of an operation's input.</summary>
-		public static gEO js(IKd context) {
+		public static OAuthRequestSettings js(OperationContext context) {
 			return jk(context.qa());
 		}
 
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
-		public void jN(IKd context) {
+		public void jN(OperationContext context) {
 			if (AL.fM(token)) {
 				token = AL.tN(context.nU("oauthaccesstoken"), context.nU("token"));
 			}
@@ -280,14 +280,14 @@ namespace ceo190K {
 	/// Authorization value of a request: "Bearer token" for OAuth 2.0, an HMAC-SHA1 signed OAuth
 	/// header for 1.0 (over the method, the URL, its query and a form body).
 	/// </summary>
-	internal static class gEF {
-		public static void I(IrX settings) {
+	internal static class OAuthSigner {
+		public static void I(OperationItem settings) {
 			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
 				settings.yc("oauthaccesstoken", settings.nX("token"));
 			}
 		}
 
-		public static string V(gEO oauth, string method, string url) {
+		public static string V(OAuthRequestSettings oauth, string method, string url) {
 			if (!oauth.version.StartsWith("1")) {
 				return "Bearer " + oauth.token;
 			}
@@ -343,15 +343,15 @@ namespace ceo190K {
 	using System.Security.Cryptography;
 
 	/// <summary>
-	/// The HTTP operations' base (GET and POST of Vjm's kind): A runs the operation (ct) and
+	/// The HTTP operations' base (GET and POST of HttpOperationHelpers's kind): A runs the operation (ct) and
 	/// publishes the one item it fills; u is the context it runs in.
 	/// </summary>
-	internal abstract class VI {
-		protected internal IKd u;
+	internal abstract class HttpOperationBase {
+		protected internal OperationContext u;
 
-		protected abstract void ct(IKd context);
+		protected abstract void ct(OperationContext context);
 
-		protected internal void A(IKd context) {
+		protected internal void A(OperationContext context) {
 			ct(context);
 			context.qP();
 		}

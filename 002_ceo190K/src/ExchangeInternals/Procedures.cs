@@ -6,10 +6,10 @@ namespace ceo190K {
 	/// <summary>
 	/// ADD: creates one item from the columns of an INSERT through the EWS CreateItem operation.
 	/// </summary>
-	internal class gIs : gIA, IW, HV {
-		private IKd context;
+	internal class ExchangeInsertProcedure : ExchangeProcedureBase, IOperation, IItemSink {
+		private OperationContext context;
 
-		public void R(IKd connection) {
+		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.yh("url", context.nU("server"));
@@ -17,7 +17,7 @@ namespace ceo190K {
 
 			string inserts = U.p();
 			if (AL.fM(inserts) || inserts.Equals("|")) {
-				throw new bA("ExchangeError", "You must specify column(s) to insert");
+				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
 			string[] names = U.V().m(typeof(string));
 			string[] values = U.H().m(typeof(string));
@@ -25,7 +25,7 @@ namespace ceo190K {
 				int index = m(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.fM(xpath) ? gIA.N(base.c) + "/" + names[index] : xpath;
+					xpath = AL.fM(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
 					r.yh("fieldotherxpath#", xpath);
 					r.yh("fieldotherindex#", AL.tN(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.yh("fieldname#", names[index]);
@@ -42,7 +42,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			ItP info = new ItP();
+			TextBuilder info = new TextBuilder();
 			info.lq("<mirorel:info                     desc='Adds an entity to Exchange.'>");
 			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
 			info.lq("<output name='ItemId'         desc='The id of the created item.' />");
@@ -51,7 +51,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(IrX result) {
+		public void Ut(OperationItem result) {
 			if (!AL.fM(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
 			if (!AL.fM(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
 			context.Ul("@affectedrows", "1");
@@ -63,10 +63,10 @@ namespace ceo190K {
 	/// DELETE: deletes the items a DELETE names, by ItemId or else by the items its WHERE finds,
 	/// through the EWS DeleteItem operation.
 	/// </summary>
-	internal class gIW : gIA, IW, HV {
-		private IKd context;
+	internal class ExchangeDeleteProcedure : ExchangeProcedureBase, IOperation, IItemSink {
+		private OperationContext context;
 
-		public void R(IKd connection) {
+		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.yh("url", context.nU("server"));
@@ -88,7 +88,7 @@ namespace ceo190K {
 		}
 
 		public string c() {
-			ItP info = new ItP();
+			TextBuilder info = new TextBuilder();
 			info.lq("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
 			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
 			info.lq("<output name='@affectedrows'  desc='The number of items deleted.' />");
@@ -96,7 +96,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(IrX result) {
+		public void Ut(OperationItem result) {
 			context.Ul("@affectedrows", "1");
 			context.qP();
 		}

@@ -4,11 +4,11 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>The base of the part's translators from a parsed statement to a service request.</summary>
-	internal abstract class md {
+	internal abstract class StatementTranslatorBase {
 	}
 
 	/// <summary>A text slot filled by a helper: Ut reads it.</summary>
-	internal class Xu : Xs {
+	internal class TextSlot : ComparisonOperand {
 		internal string value = "";
 
 		public string Ut() {
@@ -17,7 +17,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Name comparison used when matching column names.</summary>
-	internal static class VVr {
+	internal static class NameComparison {
 		/// <summary>Whether two identifiers name the same thing: case is ignored, and so are enclosing brackets or quotes.</summary>
 		public static bool VH(string a, string b) {
 			return string.Equals(Plain(a), Plain(b), StringComparison.OrdinalIgnoreCase);
@@ -41,10 +41,10 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class CP : KListing<ColumnInfo>, CN<ColumnInfo> {
-		public CP() : base(null) { }
+	internal class TableColumns : KListing<ColumnInfo>, IColumnListing<ColumnInfo> {
+		public TableColumns() : base(null) { }
 
-		public CP(ColumnInfo[] columns) : base(columns) { }
+		public TableColumns(ColumnInfo[] columns) : base(columns) { }
 
 		public ColumnInfo[] A() {
 			return items.ToArray();
@@ -52,7 +52,7 @@ namespace ceo190K {
 
 		public ColumnInfo r(string name) {
 			foreach (ColumnInfo column in items) {
-				if (VVr.VH(column.GetColumnName(), name)) {
+				if (NameComparison.VH(column.GetColumnName(), name)) {
 					return column;
 				}
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		/// <summary>The place of a column by name, or -1 (the table is not checked).</summary>
 		public int u(string name, string table) {
-			return items.FindIndex(c => VVr.VH(c.GetColumnName(), name));
+			return items.FindIndex(c => NameComparison.VH(c.GetColumnName(), name));
 		}
 
 		public ColumnInfo N(int i) { return items[i]; }
@@ -86,13 +86,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>Helpers over the parsed statement and the table metadata.</summary>
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>
 		/// Reads the column name and the compared value of one criteria into column and value. The
 		/// column may stand on either side; an IN list gives its values joined by "||". False when
 		/// the criteria does not compare a column with values.
 		/// </summary>
-		public static bool l(SqlCriteria criteria, Xu column, Xu value, CP cache, ComparisonType comparison, string dateFormat) {
+		public static bool l(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
 			SqlExpression left = criteria.GetLeft();
 			SqlExpression right = criteria.GetRight();
 			if (!(left is SqlColumn) && right is SqlColumn) {
@@ -138,10 +138,10 @@ namespace ceo190K {
 		/// Adds the values of an IN list on the given column to values (at most max of them; -1
 		/// for all).
 		/// </summary>
-		public static void H(SqlCriteria criteria, INb<string> values, string column, int max) {
+		public static void H(SqlCriteria criteria, SimpleList<string> values, string column, int max) {
 			SqlColumn left = criteria.GetLeft() as SqlColumn;
 			SqlExpressionList list = criteria.GetRight() as SqlExpressionList;
-			if (left == null || list == null || !VVr.VH(left.GetColumnName(), column)) {
+			if (left == null || list == null || !NameComparison.VH(left.GetColumnName(), column)) {
 				return;
 			}
 			foreach (SqlExpression item in list.GetExprList()) {
@@ -187,7 +187,7 @@ namespace ceo190K {
 				return null;
 			}
 			foreach (QueryParameter p in parameters) {
-				if (ItW.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
+				if (StringHelpers.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
 					return p;
 				}
 			}
@@ -195,7 +195,7 @@ namespace ceo190K {
 		}
 
 		private static bool IsColumn(SqlExpression e, string name) {
-			return e is SqlGeneralColumn && VVr.VH(((SqlColumn)e).GetColumnName(), name);
+			return e is SqlGeneralColumn && NameComparison.VH(((SqlColumn)e).GetColumnName(), name);
 		}
 
 		private static IEnumerable<SqlCriteria> Comparisons(SqlExpression e) {
@@ -212,10 +212,10 @@ namespace ceo190K {
 		}
 
 		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
-		public static ColumnInfo A(string name, CP cache) {
+		public static ColumnInfo A(string name, TableColumns cache) {
 			ColumnInfo column = cache.r(name);
 			if (column == null) {
-				throw new bA("ExchangeError", "Unknown column [" + name + "].");
+				throw new OperationException("ExchangeError", "Unknown column [" + name + "].");
 			}
 			return column;
 		}

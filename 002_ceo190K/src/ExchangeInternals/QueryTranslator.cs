@@ -4,10 +4,10 @@ using System.Collections.Generic;
 using EvdeFen.Sql;
 
 namespace ceo190K {
-	/// <summary>The states of the query translator (Vjs) that its file uses without declaring.</summary>
-	internal partial class Vjs {
+	/// <summary>The states of the query translator (ODataQueryTranslator) that its file uses without declaring.</summary>
+	internal partial class ODataQueryTranslator {
 		/// <summary>What a COUNT in the select list asks for: nothing, the count alone, or the count beside the rows.</summary>
-		internal enum eK { calcNone, calcRows, calcSelevAndRows }
+		internal enum CountMode { calcNone, calcRows, calcSelevAndRows }
 
 		/// <summary>What became of one criteria: turned into a filter (eval), taken otherwise (handled), or left for the engine (skipsql).</summary>
 		internal enum ex { eval, handled, skipsql }
@@ -17,19 +17,19 @@ namespace ceo190K {
 	/// One side of a comparison as the translator reads it: its kind (D), its text (C: a column's service
 	/// name or a literal's value, null for NULL), its column (T) and, for an IN list, its values (l).
 	/// </summary>
-	internal class Xs {
-		public ms.Gl D;
+	internal class ComparisonOperand {
+		public QueryHelpers.OperandKind D;
 		public string C;
 		public ColumnInfo T;
-		public INb<string> l;
+		public SimpleList<string> l;
 	}
 
-	internal static partial class ms {
+	internal static partial class QueryHelpers {
 		/// <summary>The kinds of a comparison's side.</summary>
-		internal enum Gl { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
+		internal enum OperandKind { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 
 		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
-		public static Xs Z(SqlValueExpression expression, Xs operand) {
+		public static ComparisonOperand Z(SqlValueExpression expression, ComparisonOperand operand) {
 			SqlValue value = expression.GetValue();
 			operand.D = Kind(value);
 			operand.C = value.IsNull() ? null : value.GetValueAsString();
@@ -37,9 +37,9 @@ namespace ceo190K {
 		}
 
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
-		public static Xs Tm(SqlExpressionList list, Xs operand) {
-			operand.l = new INb<string>();
-			operand.D = Gl.STRING_CONSTANT;
+		public static ComparisonOperand Tm(SqlExpressionList list, ComparisonOperand operand) {
+			operand.l = new SimpleList<string>();
+			operand.D = OperandKind.STRING_CONSTANT;
 			operand.C = "";
 			bool first = true;
 			foreach (SqlExpression item in list.GetExprList()) {
@@ -53,31 +53,31 @@ namespace ceo190K {
 			return operand;
 		}
 
-		private static Gl Kind(SqlValue value) {
+		private static OperandKind Kind(SqlValue value) {
 			switch (value.GetValueType()) {
 				case SqlValueType.NUMBER:
-					return Gl.NUMERIC_CONSTANT;
+					return OperandKind.NUMERIC_CONSTANT;
 				case SqlValueType.DATETIME:
-					if (value.GetDataType() == ColumnInfo.DATA_TYPE_DATE) return Gl.DATE_CONSTANT;
-					if (value.GetDataType() == ColumnInfo.DATA_TYPE_TIME) return Gl.TIME_CONSTANT;
-					return Gl.DATETIME_CONSTANT;
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_DATE) return OperandKind.DATE_CONSTANT;
+					if (value.GetDataType() == ColumnInfo.DATA_TYPE_TIME) return OperandKind.TIME_CONSTANT;
+					return OperandKind.DATETIME_CONSTANT;
 				default:
-					return Gl.STRING_CONSTANT;
+					return OperandKind.STRING_CONSTANT;
 			}
 		}
 	}
 
 	/// <summary>A cursor: MoveNext, then Current.</summary>
-	internal interface ItE<T> : IDisposable {
+	internal interface ICursor<T> : IDisposable {
 		bool MoveNext();
 		T Current { get; }
 	}
 
 	/// <summary>A cursor over a map's keys: nM moves on, nd gives the key.</summary>
-	internal sealed class IOF {
+	internal sealed class KeyCursor {
 		private readonly IEnumerator keys;
 
-		public IOF(ICollection keys) {
+		public KeyCursor(ICollection keys) {
 			this.keys = new ArrayList(keys).GetEnumerator();
 		}
 		public bool nM() { return keys.MoveNext(); }
@@ -85,19 +85,19 @@ namespace ceo190K {
 	}
 
 	/// <summary>A column listing asked whether it holds a column (H).</summary>
-	internal interface CN<T> {
+	internal interface IColumnListing<T> {
 		bool H(string name);
 	}
 
 	/// <summary>Coded errors of the OData layer, from a format and its arguments.</summary>
-	internal static class gEV {
-		public static bA V(string code, string message, object[] arguments) {
-			return Vz.j(code, message, arguments);
+	internal static class ODataErrors {
+		public static OperationException V(string code, string message, object[] arguments) {
+			return OperationErrors.j(code, message, arguments);
 		}
 	}
 
 	/// <summary>Defaults of the OData layer: the aggregate functions a $apply takes.</summary>
-	internal static class Vtd {
+	internal static class ODataDefaults {
 		public static string[] dcu = new string[] { "countdistinct", "average", "sum", "min", "max", "$count" };
 
 		/// <summary>
@@ -107,15 +107,15 @@ namespace ceo190K {
 		/// </summary>
 		public static bool Y(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.S(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
 		}
 		public static bool K(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.T(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
 		}
 		public static bool G(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : gEb.m(Source(connection, url));
+			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
 		}
 
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>

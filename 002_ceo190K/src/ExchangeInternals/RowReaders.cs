@@ -5,12 +5,12 @@ using System.Text;
 namespace ceo190K {
 	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
 	internal interface Vs {
-		void cy(IKd settings);
+		void cy(OperationContext settings);
 	}
 
 	/// <summary>Takes the rows of a batch at once.</summary>
 	internal interface Vu {
-		void cF(INb<IrX> rows);
+		void cF(SimpleList<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
@@ -25,26 +25,26 @@ namespace ceo190K {
 	/// chunks (N, J); x publishes the rows to the context (or to the owner set with B), positional:
 	/// the column names (aik) and each row's values (ail).
 	/// </summary>
-	internal class VK : Ib {
+	internal class JsonRowReader : IJsonReaderEvents {
 		public static int aks = 1;
-		protected internal IKd settings;
-		protected internal readonly q parser = new q();
-		protected internal ItP aio = new ItP();
-		protected internal ItP u = new ItP();
-		protected internal IOj aik = new IOj();
-		protected internal IOH ail = new IOH();
+		protected internal OperationContext settings;
+		protected internal readonly JsonEventReader parser = new JsonEventReader();
+		protected internal TextBuilder aio = new TextBuilder();
+		protected internal TextBuilder u = new TextBuilder();
+		protected internal OrderedNameMap aik = new OrderedNameMap();
+		protected internal ObjectList ail = new ObjectList();
 		protected internal bool aja = true;
 		protected internal VA owner = null;
-		protected internal IOj map = new IOj();
-		protected internal INb<string> repeats = new INb<string>();
-		protected internal INb<string> subRepeats = new INb<string>();
+		protected internal OrderedNameMap map = new OrderedNameMap();
+		protected internal SimpleList<string> repeats = new SimpleList<string>();
+		protected internal SimpleList<string> subRepeats = new SimpleList<string>();
 		protected internal char separator = '.';
 		protected internal bool documentValues = true;
 		private int mode = 0;
 		private string rowPath = null;
 		private int rowObjects = 0;
-		private IOH row = null;
-		private readonly IOj outside = new IOj();
+		private ObjectList row = null;
+		private readonly OrderedNameMap outside = new OrderedNameMap();
 		private bool hasValue = false;
 		private int captureDepth = -1;
 		private string capturePath = null;
@@ -52,7 +52,7 @@ namespace ceo190K {
 		private readonly List<bool> captureFirst = new List<bool>();
 		private int depth = 0;
 
-		public VK(IKd settings) {
+		public JsonRowReader(OperationContext settings) {
 			this.settings = settings;
 			parser.V(this);
 		}
@@ -61,9 +61,9 @@ namespace ceo190K {
 		public void B(VA target) { owner = target; }
 		public void Y(char pathSeparator) { separator = pathSeparator; }
 		/// <summary>Names for the repeat elements themselves (path to column), added to the map.</summary>
-		public void K(IOj repeatNames) { Add(repeatNames); }
-		public void ch(IOj columns) { Add(columns); }
-		public void G(INb<string> repeatPaths) {
+		public void K(OrderedNameMap repeatNames) { Add(repeatNames); }
+		public void ch(OrderedNameMap columns) { Add(columns); }
+		public void G(SimpleList<string> repeatPaths) {
 			foreach (string path in repeatPaths) {
 				repeats.Add(Trim(path));
 			}
@@ -86,11 +86,11 @@ namespace ceo190K {
 		public void x() {
 			parser.h(true);
 			Publish(ail, documentValues ? outside : null, aik, settings, owner);
-			ail = new IOH();
+			ail = new ObjectList();
 			outside.Clear();
 		}
 
-		private void Add(IOj columns) {
+		private void Add(OrderedNameMap columns) {
 			if (columns == null) return;
 			foreach (string path in columns.Keys()) {
 				map.j(Trim(path), columns.p(path));
@@ -116,7 +116,7 @@ namespace ceo190K {
 				if (row == null && repeats.Contains(path)) {
 					rowPath = path;
 					rowObjects = depth;
-					row = new IOH();
+					row = new ObjectList();
 				}
 				return;
 			}
@@ -197,12 +197,12 @@ namespace ceo190K {
 			Set(row, column, value);
 		}
 
-		private void Set(IOH values, string column, string value) {
+		private void Set(ObjectList values, string column, string value) {
 			Set(aik, values, column, value);
 		}
 
 		/// <summary>Puts a value in a row at its column's place (aik), a new column at the end.</summary>
-		internal static void Set(IOj aik, IOH values, string column, string value) {
+		internal static void Set(OrderedNameMap aik, ObjectList values, string column, string value) {
 			if (!aik.ContainsKey(column)) {
 				aik.j(column, aik.o());
 			}
@@ -214,9 +214,9 @@ namespace ceo190K {
 		}
 
 		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
-		internal static void Publish(IOH rows, IOj outside, IOj aik, IKd settings, VA owner) {
+		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, VA owner) {
 			foreach (object item in rows) {
-				IOH values = (IOH)item;
+				ObjectList values = (ObjectList)item;
 				if (outside != null) {
 					foreach (string name in outside.Keys()) {
 						Set(aik, values, name, Convert.ToString(outside.p(name)));
@@ -225,7 +225,7 @@ namespace ceo190K {
 				while (values.u() < aik.o()) {
 					values.Add(null);
 				}
-				IrX published = settings.qX();
+				OperationItem published = settings.qX();
 				published.nv(true);
 				published.nk(aik);
 				published.nz(values);
@@ -274,8 +274,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>The JSON row reader of the OData response reader.</summary>
-	internal class Vr : VK {
-		public Vr(IKd settings) : base(settings) { }
+	internal class ResponseJsonRowReader : JsonRowReader {
+		public ResponseJsonRowReader(OperationContext settings) : base(settings) { }
 	}
 
 	/// <summary>
@@ -283,9 +283,9 @@ namespace ceo190K {
 	/// map and repeat paths (and the nested repeat paths), j the collection columns, I and A take
 	/// text, A() publishes.
 	/// </summary>
-	internal class Vm : VK {
+	internal class Vm : JsonRowReader {
 		public static int ahk = 2;
-		public Vm(IKd settings) : base(settings) { }
+		public Vm(OperationContext settings) : base(settings) { }
 		/// <summary>The collection format (json or xml) of the values: the reader writes arrays as JSON.</summary>
 		public void Y(string format) { }
 		public void I(string text) { N(text); }
@@ -293,20 +293,20 @@ namespace ceo190K {
 		public void K(string charset) { H(charset); }
 		/// <summary>Whether the values outside the rows go to the rows.</summary>
 		public void L(bool value) { V(value); }
-		public void Q(INb<string> nestedRepeats) {
+		public void Q(SimpleList<string> nestedRepeats) {
 			foreach (string path in nestedRepeats) {
 				subRepeats.Add(Trim(path));
 			}
 		}
-		public void j(IOj collections) { ch(collections); }
+		public void j(OrderedNameMap collections) { ch(collections); }
 		/// <summary>Whether "}" ends are reported to g.</summary>
 		public void C(bool value) { aja = value; }
 		/// <summary>A reading option of the stream reader (multiple documents in one text) that a single response does not need.</summary>
 		public void m(bool value) { }
 		/// <summary>The map and the repeat paths; the nested repeat paths, when set, are the rows.</summary>
-		public void Q(IOj columns, INb<string> repeatPaths, bool replace) {
+		public void Q(OrderedNameMap columns, SimpleList<string> repeatPaths, bool replace) {
 			if (replace) {
-				map = new IOj();
+				map = new OrderedNameMap();
 				repeats.Clear();
 			}
 			ch(columns);
@@ -316,7 +316,7 @@ namespace ceo190K {
 
 		/// <summary>Reads a whole JSON text and publishes the objects at one path as rows.</summary>
 		public void D(string text, string path) {
-			INb<string> paths = new INb<string>();
+			SimpleList<string> paths = new SimpleList<string>();
 			paths.Add(path);
 			G(paths);
 			N(text ?? "");

@@ -9,11 +9,11 @@ namespace ceo190K {
 	/// <summary>
 	/// The part's string builder: lq appends and returns the builder, T is the length, f reads one char.
 	/// </summary>
-	internal class ItP {
+	internal class TextBuilder {
 		private readonly StringBuilder text = new StringBuilder();
-		public ItP() { }
-		public ItP(string value) { text.Append(value); }
-		public ItP lq(object value) { text.Append(value); return this; }
+		public TextBuilder() { }
+		public TextBuilder(string value) { text.Append(value); }
+		public TextBuilder lq(object value) { text.Append(value); return this; }
 		/// <summary>Replaces the text.</summary>
 		internal void Set(string value) { text.Clear().Append(value); }
 		public int T() { return text.Length; }
@@ -21,29 +21,29 @@ namespace ceo190K {
 		/// <summary>Cuts the text to a length (0 empties it).</summary>
 		public void E(int length) { text.Length = length; }
 		/// <summary>Inserts text at a place.</summary>
-		public ItP yM(int index, string value) { text.Insert(index, value); return this; }
+		public TextBuilder yM(int index, string value) { text.Insert(index, value); return this; }
 		/// <summary>The place where the text last holds a value, or -1.</summary>
 		public int N(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Removes the characters from begin to end (end excluded).</summary>
-		public ItP C(int begin, int end) { text.Remove(begin, end - begin); return this; }
+		public TextBuilder C(int begin, int end) { text.Remove(begin, end - begin); return this; }
 		/// <summary>The place where the text first holds a value, or -1.</summary>
 		public int D(string value) { return text.ToString().IndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Replaces the characters from begin to end (end excluded) with a value.</summary>
-		public ItP B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
+		public TextBuilder B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 
 	/// <summary>
 	/// Substring and comparison helpers with Java-style end indexes: V(s, begin, end).
 	/// </summary>
-	internal static class ItW {
+	internal static class StringHelpers {
 		public static string V(string value, int begin) {
 			return value.Substring(begin);
 		}
 		public static string V(string value, int begin, int end) {
 			return value.Substring(begin, end - begin);
 		}
-		public static string C(ItP value, int begin, int end) {
+		public static string C(TextBuilder value, int begin, int end) {
 			return V(value.ToString(), begin, end);
 		}
 		/// <summary>Splits on a separator text.</summary>
@@ -150,7 +150,7 @@ namespace ceo190K {
 		/// Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); when it holds
 		/// none, builder (when given) is set to the plain name the pattern stands for.
 		/// </summary>
-		public static bool WW(string pattern, ItP builder) {
+		public static bool WW(string pattern, TextBuilder builder) {
 			StringBuilder plain = new StringBuilder();
 			bool wildcard = false;
 			string text = pattern ?? "";
@@ -231,7 +231,7 @@ namespace ceo190K {
 		public static byte[] fz(string base64) {
 			return Convert.FromBase64String(base64 ?? "");
 		}
-		public static void k(IKd context, byte[] data, string path) {
+		public static void k(OperationContext context, byte[] data, string path) {
 			File.WriteAllBytes(path, data);
 		}
 		/// <summary>Whether this runs on macOS, where requests go through the platform's HTTP client.</summary>
@@ -240,11 +240,11 @@ namespace ceo190K {
 				|| (Environment.OSVersion.Platform == PlatformID.Unix && Directory.Exists("/System/Library/CoreServices"));
 		}
 		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
-		public static void mz(IKd context, object options) {
+		public static void mz(OperationContext context, object options) {
 			context.qa().yh("UsePlatformHTTPClient", "true");
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
-		public static void OW(IrX source, IrX target, bool overwrite) {
+		public static void OW(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
 				if (overwrite || fM(target.nX(name))) {
 					target.yc(name, source.nX(name));

@@ -15,21 +15,21 @@ namespace ceo190K {
 	/// the items, I publishes them to the context. Mapped fields that the response lacks are left
 	/// out of the item.
 	/// </summary>
-	internal class gg {
-		private readonly IKd context;
+	internal class XmlItemReader {
+		private readonly OperationContext context;
 		private string prefix = "";
 		private string contentType = "";
-		private IOj mappings;
-		private IOj aggregateMappings = new IOj();
-		private IOj mimeMappings = new IOj();
+		private OrderedNameMap mappings;
+		private OrderedNameMap aggregateMappings = new OrderedNameMap();
+		private OrderedNameMap mimeMappings = new OrderedNameMap();
 		private string rowPath = "";
 		private string repeatPath = null;
 		private bool flatten;
 		private bool trim;
 		private bool allOccurrences;
-		private INb<IrX> rows = new INb<IrX>();
+		private SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 
-		public gg(IKd context) {
+		public XmlItemReader(OperationContext context) {
 			this.context = context;
 		}
 
@@ -41,29 +41,29 @@ namespace ceo190K {
 		public void A(bool value) { trim = value; }
 		/// <summary>When set, a repeated element gives name#1..name#n besides its first value.</summary>
 		public void I(bool value) { allOccurrences = value; }
-		public void S(IOj value) { aggregateMappings = value ?? new IOj(); }
-		public void E(IOj value) { mimeMappings = value ?? new IOj(); }
+		public void S(OrderedNameMap value) { aggregateMappings = value ?? new OrderedNameMap(); }
+		public void E(OrderedNameMap value) { mimeMappings = value ?? new OrderedNameMap(); }
 		/// <summary>Makes the elements at this path the rows, below the element given to P.</summary>
 		public void f(string path) { repeatPath = path; }
 
-		public void P(IOj fieldMappings, string path, bool flattenAll) {
+		public void P(OrderedNameMap fieldMappings, string path, bool flattenAll) {
 			mappings = fieldMappings;
 			rowPath = path ?? "";
 			flatten = flattenAll;
 		}
 
-		public INb<IrX> Y() {
+		public SimpleList<OperationItem> Y() {
 			return rows;
 		}
 
 		/// <summary>Parses a response into items, one for each row element.</summary>
 		public void m(string xml) {
-			rows = new INb<IrX>();
+			rows = new SimpleList<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
 			string path = AL.fM(repeatPath) ? rowPath : repeatPath;
 			foreach (XmlElement row in Select(document, path)) {
-				IrX item = new IrX();
+				OperationItem item = new OperationItem();
 				if (mappings != null) {
 					Map(document, row, mappings, item, 0);
 				}
@@ -78,7 +78,7 @@ namespace ceo190K {
 
 		/// <summary>Publishes each item to the context.</summary>
 		public void I() {
-			foreach (IrX row in rows) {
+			foreach (OperationItem row in rows) {
 				foreach (string name in row.nO()) {
 					context.Ul(name, row.nX(name));
 				}
@@ -93,7 +93,7 @@ namespace ceo190K {
 			return prefix + ":" + name;
 		}
 
-		private void Map(XmlDocument document, XmlElement row, IOj fields, IrX item, int kind) {
+		private void Map(XmlDocument document, XmlElement row, OrderedNameMap fields, OperationItem item, int kind) {
 			foreach (DictionaryEntry entry in fields) {
 				string path = (string)entry.Key;
 				string name = Name(Convert.ToString(entry.Value, CultureInfo.InvariantCulture));
@@ -114,7 +114,7 @@ namespace ceo190K {
 			}
 		}
 
-		private void Set(IrX item, string name, List<string> values) {
+		private void Set(OperationItem item, string name, List<string> values) {
 			if (values.Count == 0) {
 				return;
 			}
@@ -127,7 +127,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Each element below the row becomes an attribute, nested names joined by '_'.</summary>
-		private void Flatten(XmlElement element, string path, IrX item) {
+		private void Flatten(XmlElement element, string path, OperationItem item) {
 			Dictionary<string, int> seen = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
 			foreach (XmlNode child in element.ChildNodes) {
 				XmlElement childElement = child as XmlElement;

@@ -10,13 +10,13 @@ namespace ceo190K {
     using System.Data.CData.Exchange;
 
     
-    class ggC : gVz, IW {
+    class UpdateItemOperation : EwsOperationBase, IOperation {
         
-        public void R(IKd inputs) {
+        public void R(OperationContext inputs) {
             O = inputs;
-            gg outputs = new gg(inputs);
+            XmlItemReader outputs = new XmlItemReader(inputs);
             outputs.o("ews");
-            IOj xpaths = new IOj();
+            OrderedNameMap xpaths = new OrderedNameMap();
             H();
             if (AL.x()) {
                 AL.mz(inputs, null);
@@ -70,19 +70,19 @@ namespace ceo190K {
             // The attributes are computed from the folder name for both the attendee path and the
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
-            IN request = new IN(base.m);
+            HttpExchange request = new HttpExchange(base.m);
             request.r(AL.mb(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
                 try {
-                    response = new Ir().m(request);
+                    response = new HttpRequestRunner().m(request);
                     string responseXml = request.M();
                     // Any response body that does not contain "xml" (case-insensitive) is rejected
                     // as a 500 error before the result is parsed.
                     if (responseXml.ToLower().Contains("xml")) {
                         outputs.V(responseXml);
                     } else {
-                        throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
+                        throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
                     }
 
                     // Success is detected by the text "NoError" anywhere in the response, not by
@@ -104,27 +104,27 @@ namespace ceo190K {
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
                         outputs.m(response);
-                        INb<IrX> rows = outputs.Y();
+                        SimpleList<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
-                        throw new bA("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
                     }
                 } catch (Exception ex) {
                     // A SOAP fault replaces whatever exception was caught with one built from
                     // faultcode and faultstring. This happens only when a response was actually
                     // received and it contains "<s:Fault>". Every failure then leaves wrapped in
-                    // Ab.
+                    // WrappedOperationException.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
                         xpaths.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         xpaths.j("/Envelope/Body/Fault/faultstring", "MessageText");
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
-                        INb<IrX> faultRows = outputs.Y();
-                        ex = new bA("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
+                        SimpleList<OperationItem> faultRows = outputs.Y();
+                        ex = new OperationException("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
                     }
 
-                    throw new Ab(ex);
+                    throw new WrappedOperationException(ex);
                 }
             } finally {
                 // The request is released on every path, including success, error responses and
@@ -144,11 +144,11 @@ namespace ceo190K {
         /// </summary>
         private string BuildUpdates(string tableName) {
             var changes = new gA();
-            var setFields = new INb<string>();
-            var map = new INq<string, string>();
+            var setFields = new SimpleList<string>();
+            var map = new TypedHashtable<string, string>();
             changes.H(false);
             string elementName = N(tableName);
-            var paths = new INb<eZ>();
+            var paths = new SimpleList<eZ>();
             for (int i = 0; i < O.ni("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
@@ -224,7 +224,7 @@ namespace ceo190K {
                         try {
                             while (enumerator.MoveNext()) {
                                 eZ existing = enumerator.get_Current();
-                                INb<string> commonSegments = existing.o(path);
+                                SimpleList<string> commonSegments = existing.o(path);
                                 if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
@@ -298,8 +298,7 @@ namespace ceo190K {
             // A change element left with nothing inside, for example after a merge, is dropped
             // from the output text.
             str = AL.Oy(str, "<t:SetItemField></t:SetItemField>", "");
-            string result = str;
-            return result;
+            return str;
         }
         
         /// <summary>
@@ -308,8 +307,7 @@ namespace ceo190K {
         /// prefix.
         /// </summary>
         private string AddPrefix(string prefix, string elementName, string path) {
-            string s = path.Replace("/", "/" + prefix + ":");
-            return s;
+            return path.Replace("/", "/" + prefix + ":");
         }
 
         /// <summary>
@@ -390,7 +388,7 @@ namespace ceo190K {
             /// The path must have at least two segments, or the index below is out of range.
             /// </summary>
             private string GetParentSegment() {
-                string[] segments = ItW.m(fullPath, "/");
+                string[] segments = StringHelpers.m(fullPath, "/");
                 string parent = segments[segments.Length - 2];
                 
                 return parent;
@@ -401,12 +399,12 @@ namespace ceo190K {
             /// segment, which is the change element. Names are compared pairwise, so a name
             /// repeated in both paths is counted more than once.
             /// </summary>
-            public INb<string> o(string path) {
-                var common = new INb<string>();
+            public SimpleList<string> o(string path) {
+                var common = new SimpleList<string>();
                 path = AL.Oy(path, "\\", "/");
-                path = ItW.V(path, path.IndexOf("/") + 1);
-                var ownSegments = ItW.m(fullPath, "/");
-                var otherSegments = ItW.m(path, "/");
+                path = StringHelpers.V(path, path.IndexOf("/") + 1);
+                var ownSegments = StringHelpers.m(fullPath, "/");
+                var otherSegments = StringHelpers.m(path, "/");
                 string[] ownArray = ownSegments;
                 foreach (var own in ownArray) {
                     string[] otherArray = otherSegments;
@@ -417,14 +415,14 @@ namespace ceo190K {
                     }
                 }
 
-                INb<string> result = common;
+                SimpleList<string> result = common;
                 
                 return result;
             }
         }
     }
 
-    internal class ggX {
+    internal class ColumnCondition {
         private string columnName;
         private string value;
         private SqlTable table;
@@ -463,20 +461,20 @@ namespace ceo190K {
     /// Works in two modes. With a map, it collects column conditions and leaves the tree unchanged.
     /// With a column, values and count, it rewrites an IN condition on that column.
     /// </summary>
-    internal sealed class ggH : SqlModifier {
+    internal sealed class ColumnConditionModifier : SqlModifier {
         private string column;
 
         private string values;
 
         private int valueCount;
 
-        private INq<string, ggX> conditions;
+        private TypedHashtable<string, ColumnCondition> conditions;
         
-        public ggH(INq<string, ggX> collected) {
+        public ColumnConditionModifier(TypedHashtable<string, ColumnCondition> collected) {
             conditions = collected;
         }
 
-        public ggH(string columnName, string columnValues, int count) {
+        public ColumnConditionModifier(string columnName, string columnValues, int count) {
             column = columnName;
             values = columnValues;
             valueCount = count;
@@ -501,8 +499,8 @@ namespace ceo190K {
                     value = left.Evaluate().GetValueAsString(null);
                 } else if (sqlCriteria.GetLeft() is SqlGeneralColumn && sqlCriteria.GetRight() is SqlExpressionList) {
                     columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
-                    var listValues = new INb<string>();
-                    ms.H(sqlCriteria, listValues, columnName, -1);
+                    var listValues = new SimpleList<string>();
+                    QueryHelpers.H(sqlCriteria, listValues, columnName, -1);
                     if (listValues.f() == 1) {
                         value = listValues.FP(0);
                     }
@@ -510,7 +508,7 @@ namespace ceo190K {
 
                 if (conditions != null) {
                     if (columnName != null) {
-                        var condition = new ggX();
+                        var condition = new ColumnCondition();
                         condition.x(columnName);
                         condition.j(value);
                         condition.S(@operator);
@@ -534,7 +532,7 @@ namespace ceo190K {
         }
     }
 
-    internal class ggY
+    internal class OAuthFlow
     {
         public string Q;
 
@@ -560,20 +558,20 @@ namespace ceo190K {
 
         public string w;
 
-        public void r(IKd inputs, IrX outputs)
+        public void r(OperationContext inputs, OperationItem outputs)
         {
-            K(inputs, outputs, new VzV());
+            K(inputs, outputs, new OAuthAuthorizationUrlOperation());
         }
 
-        public void L(IKd inputs, IrX outputs)
+        public void L(OperationContext inputs, OperationItem outputs)
         {
-            K(inputs, outputs, new Vzb());
+            K(inputs, outputs, new OAuthAccessTokenOperation());
         }
 
         /// <summary>
         /// Connection properties override the defaults only when they are non-empty.
         /// </summary>
-        protected internal virtual void Fn(IKd inputs, IrX outputs)
+        protected internal virtual void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
@@ -612,7 +610,7 @@ namespace ceo190K {
             }
         }
 
-        protected internal virtual void Fl(IKd inputs, IrX outputs)
+        protected internal virtual void Fl(OperationContext inputs, OperationItem outputs)
         {
             // The OAuth version is written under both "version" and "oauthversion".
             outputs.yh("version", O);
@@ -631,7 +629,7 @@ namespace ceo190K {
         /// (which sets the client id and secret), and only then is a granttype input allowed to
         /// override the grant.
         /// </summary>
-        protected internal void K(IKd inputs, IrX outputs, IW authorizer)
+        protected internal void K(OperationContext inputs, OperationItem outputs, IOperation authorizer)
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
@@ -644,12 +642,12 @@ namespace ceo190K {
             // OAuth 1.0 additionally needs a request token URL.
             if (!AL.fM(O) && O.Equals("1.0") && AL.fM(t))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
             }
 
             if (AL.fM(m))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
             }
 
             // Refresh requests use the separate refresh URL when one is set.
@@ -661,7 +659,7 @@ namespace ceo190K {
             // The client id and secret are required for every grant except PASSWORD.
             if (!AL.tS(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
             {
-                throw gEt.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
+                throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
 
             if (!AL.fM(inputs.nU("authmode")))
@@ -707,7 +705,7 @@ namespace ceo190K {
         }
     }
 
-    class ggL : ggY {
+    class AzureADOAuthFlow : OAuthFlow {
         public static string D;
 
         public static string[] U;
@@ -744,7 +742,7 @@ namespace ceo190K {
         /// Version 2.0 endpoints take a scope from the outputs. Any other version takes the
         /// resource passed in.
         /// </summary>
-        public ggL(string resource, IrX outputs) {
+        public AzureADOAuthFlow(string resource, OperationItem outputs) {
             endpointVersion = outputs.nX("oauthendpointversion");
             base.O = "2.0";
             SetEndpointUrls();
@@ -759,19 +757,19 @@ namespace ceo190K {
         /// <summary>
         /// Admin consent forces the CODE grant and the admin-consent authorization URL.
         /// </summary>
-        public void Q(IKd inputs, IrX outputs) {
+        public void Q(OperationContext inputs, OperationItem outputs) {
             adminConsent = true;
             F = "CODE";
-            K(inputs, outputs, new Vzb());
+            K(inputs, outputs, new OAuthAccessTokenOperation());
         }
         
-        public static void K(IrX outputs)
+        public static void K(OperationItem outputs)
         {
             outputs.yq("errormessagepath", "/json/error_description");
             outputs.yq("errorcodepath", "/json/error_codes");
         }
 
-        protected internal override void Fn(IKd inputs, IrX outputs)
+        protected internal override void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
             if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
@@ -800,7 +798,7 @@ namespace ceo190K {
             base.Fn(inputs, outputs);
         }
 
-        protected internal override void Fl(IKd inputs, IrX outputs)
+        protected internal override void Fl(OperationContext inputs, OperationItem outputs)
         {
             // A resource takes precedence, so a scope is sent only when no resource is set.
             if (!AL.fM(a))
@@ -826,7 +824,7 @@ namespace ceo190K {
 
                 if (V.Equals("common"))
                 {
-                    throw new bA("500", "When the client credential grant type, the Tenant must be specified!");
+                    throw new OperationException("500", "When the client credential grant type, the Tenant must be specified!");
                 }
             }
 
@@ -869,7 +867,7 @@ namespace ceo190K {
             X = AL.mb(n[endpointIndex], V);
         }
         
-        static ggL() {
+        static AzureADOAuthFlow() {
             D = "https://login.microsoftonline.com/{0}/adminconsent";
             U = new string[3]
             {

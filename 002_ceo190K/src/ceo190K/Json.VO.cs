@@ -3,7 +3,7 @@ namespace ceo190K {
 	using System.Security;
 	using System.Windows.Forms;
 
-	internal class VO : VL, Ib {
+	internal class VO : VL, IJsonReaderEvents {
 
 		private const int NoValueMode = 5;
 
@@ -15,7 +15,7 @@ namespace ceo190K {
 
 		public static string l = "columnname";
 
-		protected internal IOY<string> aly;
+		protected internal ODataList<string> aly;
 
 		protected internal string alz;
 
@@ -25,9 +25,9 @@ namespace ceo190K {
 
 		protected internal string amb;
 
-		protected internal IOj amc;
+		protected internal OrderedNameMap amc;
 
-		protected internal IOj amd;
+		protected internal OrderedNameMap amd;
 
 		private string columnTag;
 
@@ -43,7 +43,7 @@ namespace ceo190K {
 
 		private string lastText;
 
-		protected internal ItP U;
+		protected internal TextBuilder U;
 
 		private int[] lengthStack;
 
@@ -61,13 +61,13 @@ namespace ceo190K {
 
 		internal bool amk = false;
 
-		protected internal IOj L;
+		protected internal OrderedNameMap L;
 
 		protected internal bool aml;
 
-		protected internal IKd amm;
+		protected internal OperationContext amm;
 
-		protected internal q h;
+		protected internal JsonEventReader h;
 
 		protected internal VW amn = null;
 
@@ -79,7 +79,7 @@ namespace ceo190K {
 
 		protected internal bool H;
 
-		public virtual void K(IOj columns) {
+		public virtual void K(OrderedNameMap columns) {
 			amc = this.W(columns, B);
 			I = columns != null && columns.o() > 0;
 		}
@@ -334,7 +334,7 @@ namespace ceo190K {
 					// Once the columns are fixed, b must fall in 0..aly.V()-1 or the row is
 					// rejected.
 					if (b < 0 || (b >= aly.V()))
-						throw new bA("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
+						throw new OperationException("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
 					if (amk && !AL.fM(amb))
 						amf.G(amb + "[" + b + "]", aly.H(b), value);
 					else amf.G(path + "[" + b + "]", aly.H(b), value);
@@ -359,7 +359,7 @@ namespace ceo190K {
 
 		private void SendObjects() {
 			while (ame.u()) {
-				IrX row = amm.qX();
+				OperationItem row = amm.qX();
 				row.nv(true);
 				row.nz(ame.S());
 				row.nk(ame.o());
@@ -371,18 +371,18 @@ namespace ceo190K {
 		private void SendRows() {
 			if (amj) {
 				while (amf.u()) {
-					IrX row = amm.qX();
+					OperationItem row = amm.qX();
 					row.nv(true);
 					row.nz(amf.S());
 					// Ordinal mapping lists each identified column at its position, then adds
 					// mapped columns that exist only in the row.
 					if (columnMapping == VO.P) {
-						IOj ordinals = new IOj();
+						OrderedNameMap ordinals = new OrderedNameMap();
 						for (int i = 0; i < aly.V(); i++) {
 							ordinals.j(aly.H(i), i); // All values will be mapped by ordinal
 						}
 						if (I && amf.o().o() > aly.V()) {
-							IOF keys = amc.N();
+							KeyCursor keys = amc.N();
 							while (keys.nM()) {
 								string key = (string) keys.nd();
 								string column = (B) ? ((string)amc.p(key)).ToLower() : ((string)amc.p(key));

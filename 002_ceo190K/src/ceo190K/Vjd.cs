@@ -1,14 +1,14 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vjd : VtN, IW, HV {
-		public void R(IKd context) {
+	internal class Vjd : ODataRequestBuilder, IOperation, IItemSink {
+		public void R(OperationContext context) {
 			this.L(context);
 			this.A(context);
 		}
-		public void A(IKd context) {
+		public void A(OperationContext context) {
 			string fromTable = dcy.nU("fromtable");
-			ColumnInfo[] columns = ms.j((IDataConnection)ddd, fromTable);
+			ColumnInfo[] columns = QueryHelpers.j((IDataConnection)ddd, fromTable);
 			string fromKeyType = "";
 			string toKeyType = "";
 			string refTable = "";
@@ -34,7 +34,7 @@ namespace ceo190K {
 
 			check = !AL.fM(refTable);
 			if (!check) {
-				throw new bA("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
+				throw new OperationException("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 
 			check = !AL.fM(X);
@@ -42,11 +42,11 @@ namespace ceo190K {
 				X = w.nX("url");
 			}
 
-			refSetUrl = VtN.A(X, refTable, context, dfp);
-			fromSetUrl = VtN.A(X, fromTable, context, dfp);
+			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);
+			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
 			check = AL.fM(refTable);
 			if (!check) {
-				columns = ms.j((IDataConnection)ddd, refTable);
+				columns = QueryHelpers.j((IDataConnection)ddd, refTable);
 				for (int index = 0; index < columns.Length; index++) {
 					check = !columns[index].GetIsKey();
 					if (!check) {
@@ -59,17 +59,17 @@ namespace ceo190K {
 			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
 			version = W();
 			w.yh("odataversion", W().ToString().Replace(',', '.'));
-			T(w, ms.Y(context, fromTable, false));
-			w.yh("sourceid", fromSetUrl + "(" + gEd.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+			T(w, QueryHelpers.Y(context, fromTable, false));
+			w.yh("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 			w.yh("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);
 			if (!check) {
-				w.yh("destinationid", navProperty + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+				w.yh("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
 			}
 			else {
 				check = !isCollection || !(version >= 4d);
 				if (!check) {
-					w.yh("destinationid", refSetUrl + "(" + gEd.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+					w.yh("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 				}
 				else {
 					check = isCollection || !(version <= 3d);
@@ -79,13 +79,12 @@ namespace ceo190K {
 				}
 			}
 
-			context.ci((IW)new Vjj(), w, (HV)this);
+			context.ci((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
-		public void Ut(IrX response) {
+		public void Ut(OperationItem response) {
 			dcy.qP();
 		}
 		protected internal bool dfp = false;

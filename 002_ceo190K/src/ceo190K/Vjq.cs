@@ -1,14 +1,13 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
-	internal class Vjq : VjX, IW {
-		public void R(IKd context) {
-			this.C = new Vzt(context);
+	internal class Vjq : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
 			this.H(context);
 			this.C.L(true);
 		}
 		public string c() {
-			string info = "";
-			return info;
+			return "";
 		}
 	}
 }

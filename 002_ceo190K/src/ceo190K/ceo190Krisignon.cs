@@ -3,8 +3,8 @@ using System;
 using System.Collections;
 
 namespace ceo190K {
-  internal class Vzu : Vzs, IW {
-    public void R(IKd context) {
+  internal class SessionLoginOperation : SessionOperationBase, IOperation {
+    public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
@@ -21,10 +21,10 @@ namespace ceo190K {
       // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
       // no leading separator. The logout and other calls in the same context read them back from
       // "cookies".
-      ItP cookies = new ItP();
-      IOj cookieStore = T.k();
+      TextBuilder cookies = new TextBuilder();
+      OrderedNameMap cookieStore = T.k();
 
-      for (IOF keys = cookieStore.N(); keys.nM(); ) {
+      for (KeyCursor keys = cookieStore.N(); keys.nM(); ) {
         String key = (String) keys.nd();
         cookies.lq(((cookies.T() > 0) ? "\r\n" : "")).lq(key + "=" + cookieStore.p(key));
       }
@@ -43,8 +43,8 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzW : Vzs, IW {
-    public void R(IKd context) {
+  internal class SessionLogoutOperation : SessionOperationBase, IOperation {
+    public void R(OperationContext context) {
       string url = context.nU("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
@@ -67,19 +67,19 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class Vzd : IP {
-    private INq<string, string> valueMap = null;
+  internal class Vzd : IMessageTable {
+    private TypedHashtable<string, string> valueMap = null;
 
     protected internal Vzd() {
-      valueMap = new INq<string, string>();
+      valueMap = new TypedHashtable<string, string>();
     }
 
     public string v(string name, string value) {
       string result = value;
 
-      // Only the property named AV.asi is remapped. For any other property, or when the map has no
+      // Only the property named MessageLanguage.asi is remapped. For any other property, or when the map has no
       // value, the input value is returned unchanged.
-      if (name.Equals(AV.asi)) {
+      if (name.Equals(MessageLanguage.asi)) {
         string mapped = valueMap.E(value);
         if(!AL.fM(mapped)) {
           result = mapped;
@@ -89,8 +89,8 @@ namespace ceo190K {
       return result;
     }
 
-    public static bA W(string key, string text, params Object[] args) {
-      bA error = AV.B(Q, key, text, args);
+    public static OperationException W(string key, string text, params Object[] args) {
+      OperationException error = MessageLanguage.B(Q, key, text, args);
 
       return error;
     }
@@ -99,26 +99,26 @@ namespace ceo190K {
   }
 }
 namespace ceo190K {
-  internal class VzN {
-    public INq<String, String> x = new INq<String, String>();
-    public IOY<String> K = null;
+  internal class EdmAnnotation {
+    public TypedHashtable<String, String> x = new TypedHashtable<String, String>();
+    public ODataList<String> K = null;
   }
 }
 
 namespace ceo190K {
-  internal class Vzm {
+  internal class EdmAssociation {
     public String n = "";
-    public IOY<VzP> a= new IOY<VzP>(2);
-    public gEP Q = null;
+    public ODataList<EdmAssociationEnd> a= new ODataList<EdmAssociationEnd>(2);
+    public EdmReferentialConstraint Q = null;
 
-    public Vzm() {
-      Q = new gEP(this);
+    public EdmAssociation() {
+      Q = new EdmReferentialConstraint(this);
     }
   }
 }
 
 namespace ceo190K {
-  internal class VzP {
+  internal class EdmAssociationEnd {
     public String E = "";
     public String b = "";
     public String y = "";
@@ -126,41 +126,41 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzC {
+  internal class EdmComplexType {
     public String k = "";
     public String i = "";
     public String b = "";
-    public IOY<gEm> R = new IOY<gEm>();
+    public ODataList<EdmProperty> R = new ODataList<EdmProperty>();
   }
 }
 
 namespace ceo190K {
-  internal class VzX {
+  internal class EdmEntityType {
     public bool T = false;
     public String M = "";
     public String G = "";
     public String k = "";
-    public IOY<VzN> l = null;
-    public IOY<String> h = new IOY<String>();
-    public IOY<gEm> K = new IOY<gEm>();
-    public INq<String, gEm> E = new INq<String, gEm>();
-    public INq<string, string> dfs = new INq<string, string>();
-    public IOY<VzO> U = new IOY<VzO>();
+    public ODataList<EdmAnnotation> l = null;
+    public ODataList<String> h = new ODataList<String>();
+    public ODataList<EdmProperty> K = new ODataList<EdmProperty>();
+    public TypedHashtable<String, EdmProperty> E = new TypedHashtable<String, EdmProperty>();
+    public TypedHashtable<string, string> dfs = new TypedHashtable<string, string>();
+    public ODataList<EdmNavigationProperty> U = new ODataList<EdmNavigationProperty>();
   }
 }
 
 namespace ceo190K {
-  internal class VzH : IComparer {
+  internal class EdmEntitySet : IComparer {
     public string H = "";
-    public VzX b = null;
+    public EdmEntityType b = null;
     public string K = "";
     public bool Q = false;
-    public INq<string, string> d = new INq<string, string>();
+    public TypedHashtable<string, string> d = new TypedHashtable<string, string>();
 
     public int Compare(Object first, Object second) {
       // Sorts case-insensitively by K using ordinal rules, independent of culture. The comparers
-      // in VzL and VzO work the same way on their own keys.
-      int result = String.Compare(((VzH) first).K, ((VzH) second).K, StringComparison.OrdinalIgnoreCase);
+      // in EdmFunction and EdmNavigationProperty work the same way on their own keys.
+      int result = String.Compare(((EdmEntitySet) first).K, ((EdmEntitySet) second).K, StringComparison.OrdinalIgnoreCase);
 
       return result;
     }
@@ -168,14 +168,14 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzY : VzC {
+  internal class EdmEnumType : EdmComplexType {
     public String R = "Edm.Int32";
     public bool B = false;
   }
 }
 
 namespace ceo190K {
-  internal class VzL : IComparer {
+  internal class EdmFunction : IComparer {
     public String N = "";
     public String Y = "";
     public String b = "";
@@ -186,10 +186,10 @@ namespace ceo190K {
     public bool O = false;
     public bool W = false;
     public bool Q = false;
-    public IOY<VzK> K = new IOY<VzK>();
+    public ODataList<EdmFunctionParameter> K = new ODataList<EdmFunctionParameter>();
 
     public int Compare(Object first, Object second) {
-      int result = String.Compare(((VzL) first).N, ((VzL) second).N, StringComparison.OrdinalIgnoreCase);
+      int result = String.Compare(((EdmFunction) first).N, ((EdmFunction) second).N, StringComparison.OrdinalIgnoreCase);
 
       return result;
     }
@@ -197,7 +197,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzK {
+  internal class EdmFunctionParameter {
     public String e = "";
     public String r = "";
     public String K = "";
@@ -210,27 +210,27 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class VzF : IE, j, bL {
-    Vzr reader = null;
-    IN parser = null;
+  internal class ResponseStreamHandler : IResponseEvents, j, bL {
+    IResponseReader reader = null;
+    HttpExchange parser = null;
     string charset = "utf-8";
     string requiredHeader = null;
     string requiredValue = null;
     bool headerMatched = true;
-    public bA v = null;
-    AC decoder = null;
+    public OperationException v = null;
+    CharsetDecoder decoder = null;
 
     /// <summary>
     /// The header spec f is read as "Name: value", split at the first ':' with the value trimmed.
     /// If f is empty, no header is required and headerMatched stays true.
     /// </summary>
-    internal VzF(Vzr a, IN e, string f) : base() {
+    internal ResponseStreamHandler(IResponseReader a, HttpExchange e, string f) : base() {
       reader = a;
       parser = e;
       parser.S(this);
       if (!AL.fM(f)) {
-        requiredHeader = ItW.V(f, 0, f.IndexOf(':'));
-        requiredValue = ItW.V(f, f.IndexOf(':') + 1).Trim();
+        requiredHeader = StringHelpers.V(f, 0, f.IndexOf(':'));
+        requiredValue = StringHelpers.V(f, f.IndexOf(':') + 1).Trim();
         headerMatched = false;
       }
     }
@@ -259,7 +259,7 @@ namespace ceo190K {
           reader.gg();
         }
       }
-      catch (bA e) {
+      catch (OperationException e) {
         v = e;
       }
     }
@@ -271,29 +271,29 @@ namespace ceo190K {
     }
 
     public void M(string name, string value) {
-      if (ItW.I(name, "Content-Type")) {
+      if (StringHelpers.I(name, "Content-Type")) {
         value = value.ToLower();
         // The check is "> 0", not ">= 0", so a value that begins with "charset=" is ignored.
         // Example: "application/json; charset=utf-8 ;x" gives "utf-8".
         if (value.IndexOf("charset=") > 0) {
-          charset = ItW.V(value, value.IndexOf("charset=") + 8);
+          charset = StringHelpers.V(value, value.IndexOf("charset=") + 8);
           // The cut at a space happens before the cut at ';', and a separator at index 0 is not
           // cut. So the charset value must not start with a space or ';'.
           if (charset.IndexOf(' ') > 0) {
-            charset = ItW.V(charset, 0, charset.IndexOf(' '));
+            charset = StringHelpers.V(charset, 0, charset.IndexOf(' '));
           }
           if (charset.IndexOf(';') > 0) {
-            charset = ItW.V(charset, 0, charset.IndexOf(';'));
+            charset = StringHelpers.V(charset, 0, charset.IndexOf(';'));
           }
         }
         reader.at(charset);
         reader.ai(value);
       }
-      else if (ItW.I(name, "OData-Version") || ItW.I(name, "DataServiceVersion")) {
+      else if (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion")) {
         try {
           reader.aU(value);
         }
-        catch (bA e) {
+        catch (OperationException e) {
           v = e;
         }
       }
@@ -332,14 +332,14 @@ namespace ceo190K {
     /// </summary>
     public void c(int type, long position, int length, byte[] buffer) {
       if ((!headerMatched) && (v == null)) {
-        v = new Ab("Could not find the required [" + requiredHeader + ": " + requiredValue + "]");
+        v = new WrappedOperationException("Could not find the required [" + requiredHeader + ": " + requiredValue + "]");
       }
       if (v == null && (type == 1))
       try {
         if (decoder == null) {
           // The decoder is created on the first data chunk, so it uses whatever charset the
           // Content-Type header left in place. A later header cannot change it.
-          decoder = new AC(charset, this);
+          decoder = new CharsetDecoder(charset, this);
         }
         decoder.m(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.
@@ -347,11 +347,11 @@ namespace ceo190K {
           parser.j();
         }
       }
-      catch (bA e) {
+      catch (OperationException e) {
         v = e;
       }
       catch (System.Exception e) {
-        v = new Ab(e);
+        v = new WrappedOperationException(e);
       }
     }
 
@@ -362,15 +362,15 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class Vzq {
+  internal class EdmModel {
     public string K = "";
-    public IOY<gEs> U= new IOY<gEs>();
+    public ODataList<EdmSchema> U= new ODataList<EdmSchema>();
     public double I = -1;
   }
 }
 
 namespace ceo190K {
-  internal class VzO : IComparer {
+  internal class EdmNavigationProperty : IComparer {
     public string P = "";
     public string R = "";
     public string Q = "";
@@ -381,10 +381,10 @@ namespace ceo190K {
     public bool h = true;
     public bool x = false;
     public bool C = false;
-    public IOY<gEP> K = null;
+    public ODataList<EdmReferentialConstraint> K = null;
 
     public int Compare(Object first, Object second) {
-      int result = String.Compare(((VzO) first).P, ((VzO) second).P,StringComparison.OrdinalIgnoreCase);
+      int result = String.Compare(((EdmNavigationProperty) first).P, ((EdmNavigationProperty) second).P,StringComparison.OrdinalIgnoreCase);
 
       return result;
     }

@@ -6,15 +6,15 @@ using EvdeFen.Sql;
 namespace ceo190K
 {
 	// Represents the base operation in order to implement MIROREL features in a generic manner.
-	internal class gIN : gIA, IW, HV
+	internal class ExchangeBaseOperation : ExchangeProcedureBase, IOperation, IItemSink
 	{
-		private IKd _oRequest;
+		private OperationContext _oRequest;
 
 		// Factory-method for creating a Exchange operation class.
 		// 'sOperation' must be one of the supported Exchange operation names.
-		public static IW GetOperation(string sOperation)
+		public static IOperation GetOperation(string sOperation)
 		{
-			IW oRet = null;
+			IOperation oRet = null;
 
 			if (sOperation.Equals("ewsSendItem"))
 			{
@@ -22,7 +22,7 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsMoveItem"))
 			{
-				oRet = new ggN();
+				oRet = new MoveItemOperation();
 			}
 			else if (sOperation.Equals("ewsCreateFolder"))
 			{
@@ -38,28 +38,28 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsGetFolder"))
 			{
-				oRet = new ggu();
+				oRet = new GetFolderOperation();
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				oRet = new ggd();
+				oRet = new GetUserOofSettingsOperation();
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				oRet = new ggs();
+				oRet = new GetAttachmentOperation();
 			}
 			else
 			{
 				// Any name outside the mapped set fails here instead of returning null, so every
 				// operation name must be added to this chain.
-				throw new bA("operation", "The operation [" + sOperation + "] has not been mapped.");
+				throw new OperationException("operation", "The operation [" + sOperation + "] has not been mapped.");
 			}
 
 			return oRet;
 		}
 
 		// Gathers all inputs for the Exchange operation...
-		public void R(IKd req)
+		public void R(OperationContext req)
 		{
 			_oRequest = req;
 			// Inputs are validated before reading the operation name, because everything below
@@ -87,7 +87,7 @@ namespace ceo190K
 			// move items go out with the common inputs alone.
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
-				IrX oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.qJ();
 				oHelper.yh("query:table", base.c);
 				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
@@ -98,7 +98,7 @@ namespace ceo190K
 				string sUpdates = U.p();
 				if (AL.fM(sUpdates))
 				{
-					throw new bA("ExchangeError", "You must specify column(s) to update");
+					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 
 				// The column list comes back as "names|values", each half comma-separated, so name
@@ -116,7 +116,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.yh("fieldotherxpath#", fieldotherxpath);
@@ -128,7 +128,7 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
-				IrX oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.qJ();
 				oHelper.yh("query:table", base.c);
 				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
@@ -150,7 +150,7 @@ namespace ceo190K
 				string sUpdates = U.m();
 				if (AL.fM(sUpdates))
 				{
-					throw new bA("ExchangeError", "You must specify column(s) to update");
+					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 				
 				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
@@ -164,7 +164,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? gIA.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.yh("fieldotherxpath#", fieldotherxpath);
 						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
@@ -215,7 +215,7 @@ namespace ceo190K
 		}
 
 		// Exchange operation callback...
-		public void Ut(IrX oOutput)
+		public void Ut(OperationItem oOutput)
 		{
 			string key;
 
@@ -228,7 +228,7 @@ namespace ceo190K
 				key = vals[i];
 				if (AL.fM(oOutput.nX(key)) == false)
 				{
-					_oRequest.Ul(ItW.V(key, 4), oOutput.nX(key));
+					_oRequest.Ul(StringHelpers.V(key, 4), oOutput.nX(key));
 				}
 			}
 			
@@ -240,9 +240,9 @@ namespace ceo190K
 	} // end class
 
 	// Adds attendees to a calendar item or updates existing ones.
-	internal class gIm : gIA, IW, HV
+	internal class OperationEWSAddAttendee : ExchangeProcedureBase, IOperation, IItemSink
 	{
-		private IKd _oRequest;
+		private OperationContext _oRequest;
 
         public string c()
         {
@@ -251,19 +251,19 @@ namespace ceo190K
 			return sRet;
 		}
         // Gathers all inputs for the operation...
-        public void R(IKd req)
+        public void R(OperationContext req)
 		{
 			_oRequest = req;
 			B(_oRequest, true);
 
 			if (AL.fM(r.nX("emailaddress")))
 			{
-				throw new bA("401", "The email address must be specified.");
+				throw new OperationException("401", "The email address must be specified.");
 			}
 
 			if (AL.fM(r.nX("itemid")))
 			{
-				throw new bA("401", "ItemId must be specified.");
+				throw new OperationException("401", "ItemId must be specified.");
 			}
 
 			if (AL.fM(r.nX("sendmeetinginvitations")) == false)
@@ -271,11 +271,11 @@ namespace ceo190K
 				string param = r.nX("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
 				{
-					throw new bA("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
+					throw new OperationException("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
 				}
 			}
 			
-			IrX oHelper = _oRequest.qJ();
+			OperationItem oHelper = _oRequest.qJ();
             oHelper.yh("query:table", base.c);
             oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
 			r.yh("url", _oRequest.nU("server"));
@@ -305,7 +305,7 @@ namespace ceo190K
                 // If the statement sets the emailaddress column, use that value as the attendee's new email address
                 foreach (SqlColumn column in O.GetStatement().GetColumns())
                 {
-                    if (ItW.I(column.GetColumnName(), "emailaddress"))
+                    if (StringHelpers.I(column.GetColumnName(), "emailaddress"))
                     {
                         newEmailAddress = column.GetValueExpr().Evaluate().GetOriginalValue().ToString();
                     }
@@ -313,13 +313,13 @@ namespace ceo190K
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (ItW.I(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
+					if (StringHelpers.I(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
 						a.SetName(r.nX("name"));
 						// Update the email address, if specified
-                        if (!ItW.I(newEmailAddress, ""))
+                        if (!StringHelpers.I(newEmailAddress, ""))
                         {
                             a.SetEmailAddress(newEmailAddress);
                         }
@@ -329,7 +329,7 @@ namespace ceo190K
 				// It wasn't a new attendee and they don't exist already...
 				if (found == false)
 				{
-					throw new bA("404", "The attendee with the specified email, does not exist.");
+					throw new OperationException("404", "The attendee with the specified email, does not exist.");
 				}
 			}
 
@@ -344,10 +344,10 @@ namespace ceo190K
 				r.yc("emailaddress#" + (i + 1), _aAttendees.FP(i).GetEmailAddress());
 			}
 
-            _oRequest.ci(new ggC(), r, this);
+            _oRequest.ci(new UpdateItemOperation(), r, this);
 		}
 
-        public void Ut(IrX result)
+        public void Ut(OperationItem result)
 		{
 			_oRequest.Ul("@affectedrows", "1");
 
@@ -355,26 +355,26 @@ namespace ceo190K
 		}
 
 		//Gets a list of current attendees using the API's Get method
-		private INb<ctAttendee> GetAttendees()
+		private SimpleList<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
-			string attendeeType = ItW.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
-			INb<ctAttendee> l = new INb<ctAttendee>();
+			string attendeeType = StringHelpers.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
+			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
-            IrX oHelper = _oRequest.qJ();
-            ggW op = new ggW();
+            OperationItem oHelper = _oRequest.qJ();
+            GetItemOperation op = new GetItemOperation();
 			AL.OW(oHelper, r, false);
-			IrX[] resInfoSet = _oRequest.Ug(op, r);
+			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");
-			gg p = new gg(_oRequest);
+			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
 			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
 			p.m(response);
-			INb<IrX> rows = p.Y();
+			SimpleList<OperationItem> rows = p.Y();
 
 			// Loop through them and stuff them into our new List
-			foreach (IrX t in rows)
+			foreach (OperationItem t in rows)
             {
 				l.Add(new ctAttendee(t.nX("name"), t.nX("emailaddress")));
 			}
@@ -382,7 +382,7 @@ namespace ceo190K
 			return l;
 		} 
 
-		private INb<ctAttendee> _aAttendees = new INb<ctAttendee>();
+		private SimpleList<ctAttendee> _aAttendees = new SimpleList<ctAttendee>();
 
 		//This will just be a class for holding attendee data while we're in the middle of the operation. Strictly internal use.
 		private sealed class ctAttendee

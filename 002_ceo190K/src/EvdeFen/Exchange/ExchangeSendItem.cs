@@ -10,18 +10,18 @@ namespace ceo190K {
   /// Sends an existing item through the EWS SendItem operation and, unless told otherwise, saves a
   /// copy to a folder; the response class, code and text become the output row.
   /// </summary>
-  class ExchangeSendItem : gVz, IW {
+  class ExchangeSendItem : EwsOperationBase, IOperation {
 
     /// <summary>
     /// Builds the SOAP request, sends it and parses the reply; a SOAP fault in the reply is turned
     /// into an ExchangeException before being wrapped in a TDSException.
     /// </summary>
-    public void R(IKd mirorel) {
+    public void R(OperationContext mirorel) {
       O = mirorel;
-      gg log = new gg(mirorel);
+      XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
-      IOj responseSchema = new IOj();
+      OrderedNameMap responseSchema = new OrderedNameMap();
       H();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
@@ -64,7 +64,7 @@ namespace ceo190K {
       string itemId = mirorel.nU("itemid");
       string itemChangeKey = mirorel.nU("itemchangekey");
 
-      IN xtw = new IN(m);
+      HttpExchange xtw = new HttpExchange(m);
       // Version, item id and change key are escaped because they go inside XML attributes; the
       // folder block and impersonation header are inserted as given.
       xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
@@ -73,7 +73,7 @@ namespace ceo190K {
       try {
         // The parsed body is kept in xml so the catch block can still look for a SOAP fault if a
         // later step throws.
-        xml = new Ir().m(xtw);
+        xml = new HttpRequestRunner().m(xtw);
         string tempDirty = xtw.M();
 
         // A reply that does not mention "xml" anywhere, such as an HTML error page, is rejected as
@@ -81,7 +81,7 @@ namespace ceo190K {
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
         } else {
-          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         responseSchema.j(itemBase + "@ResponseClass", "ResponseClass");
@@ -106,12 +106,12 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
+          SimpleList<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
-          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new Ab(ex1);
+        throw new WrappedOperationException(ex1);
       }
       finally {
         // The request is closed on every path, including success and rethrow.
@@ -132,8 +132,7 @@ namespace ceo190K {
     private static string itemBase = "/Envelope/Body/SendItemResponse/ResponseMessages/SendItemResponseMessage";
     #endregion
     public string c() {
-      string rstream = MIROREL();
-      return rstream;
+      return MIROREL();
     }
 
     /// <summary>

@@ -10,14 +10,14 @@ namespace ceo190K {
   /// Changes properties of one folder through EWS UpdateFolder and returns the new folder id and
   /// change key.
   /// </summary>
-  class ExchangeUpdateFolder : gVz, IW {
+  class ExchangeUpdateFolder : EwsOperationBase, IOperation {
 
-    public void R(IKd mirorel) {
+    public void R(OperationContext mirorel) {
       O = mirorel;
-      gg log = new gg(mirorel);
+      XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
-      IOj responseSchema = new IOj();
+      OrderedNameMap responseSchema = new OrderedNameMap();
 
       H();
       if (AL.x()) {
@@ -37,20 +37,20 @@ namespace ceo190K {
 
       string updateFields = GenerateUpdateFields(folderName);
       string conflictResolution = ConflictResolution(folderName);
-      IN xtw = new IN(m);
+      HttpExchange xtw = new HttpExchange(m);
       // Version, folder id and change key are escaped for the XML attributes; the update block is
       // built by XPathBuilder and the impersonation header is inserted as given.
       xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
 
       string xml = "";
       try {
-        xml = new Ir().m(xtw);
+        xml = new HttpRequestRunner().m(xtw);
         string tempDirty = xtw.M();
 
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
         } else {
-          throw Vz.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
@@ -63,16 +63,16 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
-          throw new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          SimpleList<OperationItem> dr = log.Y();
+          throw new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
 
-        // The folder element is named after the folder's type, so each type in ggb.b is tried,
+        // The folder element is named after the folder's type, so each type in FindFolderOperation.b is tried,
         // as GetFolder does: with "Folder" this gives .../Folders/Folder/FolderId, whose Id and
         // ChangeKey attributes become the output columns.
-        foreach (string folderType in ggb.b) {
+        foreach (string folderType in FindFolderOperation.b) {
           string folders = string.Format(GRID_BASE, folderType);
-          responseSchema = new IOj();
+          responseSchema = new OrderedNameMap();
           responseSchema.j(folders + "@Id", "FolderId");
           responseSchema.j(folders + "@ChangeKey", "ChangeKey");
           log.P(responseSchema, folders, false);
@@ -91,10 +91,10 @@ namespace ceo190K {
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
-          INb<IrX> dr = log.Y();
-          ex1 = new bA("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          SimpleList<OperationItem> dr = log.Y();
+          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
         }
-        throw new Ab(ex1);
+        throw new WrappedOperationException(ex1);
       }
       finally {
         // The request is closed on every path.
@@ -191,29 +191,25 @@ namespace ceo190K {
         }
         x++;
       }
-      string ret = sb.ToString();
-      return ret;
+      return sb.ToString();
     }
     /// <summary>
     /// The prefix goes on every step, so paths must be given without their own prefixes; the tag
     /// argument is not used.
     /// </summary>
     private string AddNamespacePrefix(string prefix, string tag, string xpath) {
-      string ret = xpath.Replace("/", "/" + prefix + ":");
-      return ret;
+      return xpath.Replace("/", "/" + prefix + ":");
     }
     /// <summary>
     /// Every update overwrites whatever the server holds, whatever the folder name.
     /// </summary>
     private string ConflictResolution(string folderName) {
-      string ret = "ConflictResolution=\"AlwaysOverwrite\"";
-      return ret;
+      return "ConflictResolution=\"AlwaysOverwrite\"";
     }
     #endregion
 
     public string c() {
-      string rstream = MIROREL();
-      return rstream;
+      return MIROREL();
     }
 
     /// <summary>

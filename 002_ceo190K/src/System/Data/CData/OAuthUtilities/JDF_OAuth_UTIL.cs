@@ -21,20 +21,20 @@ namespace System.Data.CData.OAuthUtilities {
 		private string TokenSecret;
 		private string JwtAssertion;
 		private t JSObj;
-		private bEb XMLObjHandler;
+		private XmlEventReader XMLObjHandler;
 		private string Scope;
 		private byte[] StrPrivateKey;
 		private string CertStore;
 		private string CertStoreType;
 		private string CertStorePassword;
 		private string CertSubject;
-		private IrX m_Config;
+		private OperationItem m_Config;
 		private string DataForm;
 		private string FormContentType;
 		private string m_Resp;
 		private string m_Request;
 
-		private IOH m_Hashtable = new IOH();
+		private ObjectList m_Hashtable = new ObjectList();
 
 		private int SignatureMethod = HMAC_SHA1;
 
@@ -71,9 +71,9 @@ namespace System.Data.CData.OAuthUtilities {
 		internal const int WEB_SERVER = 5;
 
 		//Constructors
-		public OAuthUtils(IKd aConnection) {
+		public OAuthUtils(OperationContext aConnection) {
 			JSObj = new t();
-			XMLObjHandler = new bEb();
+			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
 				m_Config = aConnection.qJ();
 				AL.OW(aConnection.qa(), m_Config, false);
@@ -104,17 +104,17 @@ namespace System.Data.CData.OAuthUtilities {
 		}
 
 		//Parameters
-		public IOH GetParams() {
+		public ObjectList GetParams() {
 			return m_Hashtable;
 		}
 		public int GetParamCount() {
 			return m_Hashtable.u();
 		}
 		public string GetParamName(int index) {
-			return ((gEz)m_Hashtable.B(index)).W();
+			return ((OAuthParameter)m_Hashtable.B(index)).W();
 		}
 		public string GetParamValue(int index) {
-			return ((gEz)m_Hashtable.B(index)).Q();
+			return ((OAuthParameter)m_Hashtable.B(index)).Q();
 		}
 
 		public string GetLastResponse() {
@@ -137,7 +137,7 @@ namespace System.Data.CData.OAuthUtilities {
 				return "PLAINTEXT";
 			default:
 				// Values passed to SetSignatureMethod outside 0–3 surface here when signing.
-				throw new Ab(gEt.D("Unknown signature method.", new object[0]));
+				throw new WrappedOperationException(OAuthErrors.D("Unknown signature method.", new object[0]));
 			}
 		}
 		public void SetSignatureMethod(int S) {
@@ -309,7 +309,7 @@ namespace System.Data.CData.OAuthUtilities {
 			key = key.ToLower();
 			for(int i = 0; i < m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
 					return i;
 				}
@@ -321,12 +321,12 @@ namespace System.Data.CData.OAuthUtilities {
 		private void AddParamIfMissing(string key, string value)
 		{
 			if( ContainsKeyValue(key, true) < 0 && !AL.fM(value) ) {
-				m_Hashtable.Add(new gEz(key,value));
+				m_Hashtable.Add(new OAuthParameter(key,value));
 			}
 		}
 
 		//sort key=value pairs by key, then by value
-		private void SortParams(IOH list)
+		private void SortParams(ObjectList list)
 		{
 			int count = list.u();
 			for (int i = 0; i < count; i++)
@@ -339,8 +339,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 					int lhIndex = LH.IndexOf('=');
 					if(lhIndex != -1) {
-						LHKey = ItW.V(LH, 0, lhIndex);
-						LHValue = ItW.V(LH, lhIndex + 1);
+						LHKey = StringHelpers.V(LH, 0, lhIndex);
+						LHValue = StringHelpers.V(LH, lhIndex + 1);
 					}
 					else {
 						LHKey = LH;
@@ -349,8 +349,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 					int rhIndex = RH.IndexOf('=');
 					if(rhIndex != -1) {
-						RHKey = ItW.V(RH, 0, rhIndex);
-						RHValue = ItW.V(RH, rhIndex + 1);
+						RHKey = StringHelpers.V(RH, 0, rhIndex);
+						RHValue = StringHelpers.V(RH, rhIndex + 1);
 					}
 					else {
 						RHKey = RH;
@@ -378,7 +378,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 		}
 
-		private void ParseKeyValue(string text, string separator, IOH list)
+		private void ParseKeyValue(string text, string separator, ObjectList list)
 		{
 			string[] kvpairs = AL.mA(text, separator);
 			if (kvpairs != null)
@@ -396,7 +396,7 @@ namespace System.Data.CData.OAuthUtilities {
 		{
 			int i;
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 
 			sb.lq(HttpMethod.ToUpper());  //needs to be uppercase
 			sb.lq('&');
@@ -407,13 +407,13 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			index += 3;
 
-			string URIScheme = ItW.V(URL, 0, index).ToLower();
+			string URIScheme = StringHelpers.V(URL, 0, index).ToLower();
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
-				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 			sb.lq(EncodeParam(URIScheme, OauthVersion));
 
-			URL = ItW.V( URL, index );
+			URL = StringHelpers.V( URL, index );
 			index = URL.IndexOf('/');
 			if(index < 0){
 				index = URL.IndexOf('?');
@@ -421,18 +421,18 @@ namespace System.Data.CData.OAuthUtilities {
 			if (index < 0){
 				index = URL.Length;
 			}
-			string Hostname = ItW.V(URL, 0, index).ToLower();
+			string Hostname = StringHelpers.V(URL, 0, index).ToLower();
 
 			if (Hostname.Length < 1) {
-				throw gEt.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 
-			URL = (index < URL.Length) ? ItW.V(URL, index) : "";
+			URL = (index < URL.Length) ? StringHelpers.V(URL, index) : "";
 			index = Hostname.IndexOf(':');
 			if (index > 0){
-				if ((URIScheme.Equals("http://") && ItW.V(Hostname, (index+1)).Equals("80")) || 
-					(URIScheme.Equals("https://") && ItW.V(Hostname, (index+1)).Equals("443")) ) {
-						Hostname = ItW.V(Hostname, 0, index);
+				if ((URIScheme.Equals("http://") && StringHelpers.V(Hostname, (index+1)).Equals("80")) || 
+					(URIScheme.Equals("https://") && StringHelpers.V(Hostname, (index+1)).Equals("443")) ) {
+						Hostname = StringHelpers.V(Hostname, 0, index);
 				}
 			}
 
@@ -445,18 +445,18 @@ namespace System.Data.CData.OAuthUtilities {
 				if (index < 0){
 					sb.lq(EncodeParam(URL, OauthVersion));
 				}else{
-					sb.lq(EncodeParam(ItW.V(URL, 0, index), OauthVersion));
-					Path = ItW.V(URL, (index+1));
+					sb.lq(EncodeParam(StringHelpers.V(URL, 0, index), OauthVersion));
+					Path = StringHelpers.V(URL, (index+1));
 				}
 			}
 			sb.lq('&');
 
 			//Create a temporary list to encode
-			IOH alEncode = new IOH();
+			ObjectList alEncode = new ObjectList();
 
 			for (i=0; i<m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				// Only parameters flagged by u() are signed, and realm is always left out. Values
 				// read from a response are stored with false as the third argument, so they never
 				// reach the base string.
@@ -474,10 +474,10 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 					
 			if( Path.Length > 0) {
-				IOH form_hashtable = new IOH();
+				ObjectList form_hashtable = new ObjectList();
 
 				ParseKeyValue(Path, "&", form_hashtable);
-				IOH tempFormtable = new IOH();
+				ObjectList tempFormtable = new ObjectList();
 
 				for (i=0; i<form_hashtable.u(); i++)
 				{
@@ -493,7 +493,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			if (alEncode.u() > 0)
 			{
-				ItP tempSB = new ItP();
+				TextBuilder tempSB = new TextBuilder();
 				SortParams(alEncode);
 				for (i=0; i < alEncode.u(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
@@ -540,19 +540,19 @@ namespace System.Data.CData.OAuthUtilities {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
-						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA1"), gEK.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA1"), HmacSha1.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}
 				else if(SignatureMethod == HMAC_SHA256) {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(gEK.K(HashAlgorithm.Create("SHA-256"), gEK.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA-256"), HmacSha1.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}    
 				else if(SignatureMethod == RSA_SHA1){
@@ -560,7 +560,7 @@ namespace System.Data.CData.OAuthUtilities {
 					// sent as the signature.
 					byte[] Signature = StrPrivateKey;
 					if (StrPrivateKey == null) {
-						gzt Signer = new gzt();
+						RsaSha1Signer Signer = new RsaSha1Signer();
 						Signer.B(GetSignatureBaseString(HttpMethod, URL));
 						Signer.H(0);
 						Signer.T();
@@ -575,12 +575,12 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.fN(Signature));
 					}
 					catch(Exception) {
-						throw gEt.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
 					}
 				}
 			}
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			String dbl_q = "=\"";
 			String coma = "\",";
 			
@@ -598,7 +598,7 @@ namespace System.Data.CData.OAuthUtilities {
 			Finally build our authentication string */
 			for (int i=0; i<m_Hashtable.u(); i++)
 			{
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if(h.u())
 				{
 					sb.lq(h.W());
@@ -610,14 +610,14 @@ namespace System.Data.CData.OAuthUtilities {
 
 			/*
 			Strip off the last character, then return */
-			return ItW.C(sb, 0, sb.T()-1);
+			return StringHelpers.C(sb, 0, sb.T()-1);
 		}
 
-		private void Send2LeggedRequest(string URL, Ij HttpRequestObj, IN HttpPostData) {
+		private void Send2LeggedRequest(string URL, HttpRequestSettings HttpRequestObj, HttpExchange HttpPostData) {
 
-			bA Error = null;
+			OperationException Error = null;
 			string Resp = null;
-			Ir respobj = new Ir();
+			HttpRequestRunner respobj = new HttpRequestRunner();
 
 			try{
 				try{
@@ -627,7 +627,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 					HttpRequestObj.lM(URL);
 					Resp = respobj.H(HttpPostData, "POST");
-				}catch(bA ee){
+				}catch(OperationException ee){
 					Error = ee;
 				}
 			}finally{
@@ -642,7 +642,7 @@ namespace System.Data.CData.OAuthUtilities {
 			ProcessOrAdd2LeggedResponseValues(Error, Resp);
 		}
 
-		private void ProcessOrAdd2LeggedResponseValues(bA Error, string strResp)
+		private void ProcessOrAdd2LeggedResponseValues(OperationException Error, string strResp)
 		{
 			int index;
 			// The error is thrown straight away only when there is no body. Otherwise the body is
@@ -670,7 +670,7 @@ namespace System.Data.CData.OAuthUtilities {
 					if(!AL.tS(Type, "NULL")) {
 						String Key = JSObj.m();
 						String Value = JSObj.k();
-						m_Hashtable.Add(new gEz(Key,Value, false));
+						m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 					}
 					JSObj.W("/");
 				}
@@ -687,16 +687,16 @@ namespace System.Data.CData.OAuthUtilities {
 				for (int i = 0; i < XMLObjHandler.u(); i++) {
 					String Key = XMLObjHandler.x(i);
 					String Value = XMLObjHandler.S(i);
-					m_Hashtable.Add(new gEz(Key,Value, false));
+					m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 				}
 
 			//Plain old form encoded
 			}else{
 				strResp = AL.fQ(strResp);
-				IOH HT = new IOH();
+				ObjectList HT = new ObjectList();
 				ParseKeyValue(strResp, "&", HT);
 
-				IOH TokenKVPairs = new IOH();
+				ObjectList TokenKVPairs = new ObjectList();
 				for (index=0; index<HT.u(); index++)
 				{
 					TokenKVPairs.Clear();
@@ -704,8 +704,8 @@ namespace System.Data.CData.OAuthUtilities {
 					// The '=' must sit neither first nor last. "a=" falls through, giving key "a="
 					// and an empty value, and "=x" gives key "=x".
 					if((temp.IndexOf('=') > 0) && ( temp.IndexOf('=') < (temp.Length - 1) ) ) {
-						String x = ItW.V(temp, 0,temp.IndexOf('='));
-						String y = ItW.V(temp, temp.IndexOf('=')+1);
+						String x = StringHelpers.V(temp, 0,temp.IndexOf('='));
+						String y = StringHelpers.V(temp, temp.IndexOf('=')+1);
 						TokenKVPairs.Add(x);
 						TokenKVPairs.Add(y);
 					}else {
@@ -718,11 +718,11 @@ namespace System.Data.CData.OAuthUtilities {
 							TokenKVPairs.Add("");
 						}
 					}
-					m_Hashtable.Add(new gEz((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
+					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
 				}//for
 			}
 			for (int i = 0; i < m_Hashtable.u(); i++) {
-				gEz h = (gEz)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if(!h.u()) {
 					String x = h.W().ToLower();
 					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
@@ -745,10 +745,10 @@ namespace System.Data.CData.OAuthUtilities {
 		public void AddOrUpdateParam(string key, string value) {
 			int index = ContainsKeyValue(key, true);
 			if (index >= 0) {
-				((gEz)m_Hashtable.B(index)).E(value);
+				((OAuthParameter)m_Hashtable.B(index)).E(value);
 			}
 			else {
-				m_Hashtable.Add(new gEz(key, value));
+				m_Hashtable.Add(new OAuthParameter(key, value));
 			}
 		}
 
@@ -757,7 +757,7 @@ namespace System.Data.CData.OAuthUtilities {
 			try{
 				System.Security.Cryptography.SHA256Managed crypt = new System.Security.Cryptography.SHA256Managed();
 				bytes = crypt.ComputeHash(System.Text.Encoding.UTF8.GetBytes(randomString),0, System.Text.Encoding.UTF8.GetByteCount(randomString));
-				ItP SB = new ItP();
+				TextBuilder SB = new TextBuilder();
 				for(int i=0;i< bytes.Length;i++){
 					string conv = bytes[i].ToString("x2");
 					if(conv.Length==1)
@@ -777,25 +777,25 @@ namespace System.Data.CData.OAuthUtilities {
 			bool UseHash, 
 			bool UsingBasicAuth,
 			bool SendClientCredentials,
-			IOj Headers, 
-			IOj OtherParams, 
-			IOj ExtraParams) {
+			OrderedNameMap Headers, 
+			OrderedNameMap OtherParams, 
+			OrderedNameMap ExtraParams) {
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			if(UsingBasicAuth) {
 				// The Authorization header is cleared after the request.
 				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
 			}
-			HttpPostData.S((IE)new NullOAuthEventHandler());
+			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			if(!AL.fM(DataForm))
 			{
 				HttpPostData.r(DataForm);
 				HttpConfigObj.xi(FormContentType);
 			}
 			if (Headers != null) {
-				IOF HeaderKeys = Headers.N();
+				KeyCursor HeaderKeys = Headers.N();
 				while (HeaderKeys.nM()) {
 					string Key = HeaderKeys.nd().ToString();
 					HttpConfigObj.A(Key, Headers.p(Key).ToString());
@@ -803,7 +803,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 
 			if (AL.fM(AccessTokenURL)) {
-				throw gEt.E("OAuthException", "No access token URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No access token URL specified.", new object[0]);
 			}
 
 			//1.0
@@ -813,16 +813,16 @@ namespace System.Data.CData.OAuthUtilities {
 					AddParamIfMissing("oauth_verifier", Verifier);
 				}
 				if (AL.fM(ConsumerKey)) {
-					throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+					throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 				}
 				if (AL.fM(ConsumerSecret)) {
-					throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+					throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 				}
 			}
 			//2.0
 			else if(OauthVersion==OAUTH_VERSION_2)
 			{
-				ItP sb = new ItP();
+				TextBuilder sb = new TextBuilder();
 				if(m_IsJWTGrant) {
 					// A JWT grant skips every grant-type check and sends the assertion under
 					// JwtAssertionParamName.
@@ -839,12 +839,12 @@ namespace System.Data.CData.OAuthUtilities {
 					if (AccessTokenGrantType == IMPLICIT) {
 						// The implicit grant returns its token from the authorization URL, so it
 						// has no token request.
-						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 
 					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
 						if (AL.fM(Verifier)) {
-							throw gEt.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
+							throw OAuthErrors.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
 						}
 					}
 	  
@@ -873,7 +873,7 @@ namespace System.Data.CData.OAuthUtilities {
 							}
 						} else {
 							if (AL.fM(RefreshToken)) {
-								throw gEt.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
+								throw OAuthErrors.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
 							if (UseHash && !UsingBasicAuth) {
@@ -891,10 +891,10 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 
-				IOY<string> alSkipList = new IOY<string>();
+				ODataList<string> alSkipList = new ODataList<string>();
 				for (int i=0; i<m_Hashtable.u(); i++)
 				{
-					gEz h = (gEz)m_Hashtable.B(i);
+					OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 					if(h.u())
 					{
 						string LHKey = EncodeParam(h.W(), OauthVersion);
@@ -916,7 +916,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 
-				IOF dec = ExtraParams.N();
+				KeyCursor dec = ExtraParams.N();
 				while( dec.nM() ) {
 					string key = (string)dec.nd();
 					if(!alSkipList.Contains(key)) {
@@ -929,7 +929,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 				// Drops the trailing '&'. With no parameters, the body is empty.
 				if (sb.T() > 0) {
-					HttpPostData.r(ItW.C(sb, 0, sb.T() - 1));
+					HttpPostData.r(StringHelpers.C(sb, 0, sb.T() - 1));
 				}else {
 					HttpPostData.r("");
 				}
@@ -953,7 +953,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public string GetAuthorizationString(string HttpMethod, string URL) {
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
 				sb.lq(URL);
 				// The separator is '?' unless the URL already has a query.
@@ -972,7 +972,7 @@ namespace System.Data.CData.OAuthUtilities {
 				else if(AccessType == SIG_TYPE_HEADER && TokenUseType == 0)
 				{
 					// Bearer mode discards the builder, and the token is sent unencoded.
-					sb = new ItP();
+					sb = new TextBuilder();
 					sb.lq("Bearer ");
 					sb.lq(Token);
 				}
@@ -983,13 +983,13 @@ namespace System.Data.CData.OAuthUtilities {
 		public void RequestToken(string RequestTokenURL) {
 
 			if (AL.fM(ConsumerKey)) {
-				throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 			}
 			if (AL.fM(ConsumerSecret)) {
-				throw gEt.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 			}
 			if (AL.fM(RequestTokenURL)) {
-				throw gEt.E("OAuthException", "No request token URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No request token URL specified.", new object[0]);
 			}
 
 			if (AL.fM(CallbackURL)) {
@@ -998,9 +998,9 @@ namespace System.Data.CData.OAuthUtilities {
 				AddParamIfMissing("oauth_callback", CallbackURL);
 			}
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
-			HttpPostData.S((IE)new NullOAuthEventHandler());
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
+			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			try{
 				Send2LeggedRequest(RequestTokenURL, HttpConfigObj, HttpPostData);
 			} finally{
@@ -1009,20 +1009,20 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 		}
 
-		public string GetAuthorizationURL(string authorizationURL, IOj extraParams) {
+		public string GetAuthorizationURL(string authorizationURL, OrderedNameMap extraParams) {
 
 			if (AL.fM(authorizationURL)) {
-				throw gEt.E("OAuthException", "No authorization URL specified.", new object[0]);
+				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
-			ItP authURL = new ItP();
+			TextBuilder authURL = new TextBuilder();
 			authURL.lq(authorizationURL);
 			authURL.lq(authorizationURL.IndexOf('?') < 0?'?':'&');
 
 			//oAuth 1.0 and 2.0
 			if (extraParams.o() > 0)
 			{
-				IOF AKeys = extraParams.N();
+				KeyCursor AKeys = extraParams.N();
 				while(AKeys.nM()) {
 					object Key = AKeys.nd();
 					string Value = (string)extraParams.p(Key);
@@ -1040,17 +1040,17 @@ namespace System.Data.CData.OAuthUtilities {
 				if(OauthVersion==OAUTH_VERSION_1)
 				{
 					if (AL.fM(Token)) {
-						throw gEt.E("OAuthException", "No token specified in Token property.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
 					}
 					authURL.lq( "oauth_token=");
 					authURL.lq(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
 					if (AL.fM(ConsumerKey)) {
-						throw gEt.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 					}
 					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
 						(AccessTokenGrantType != WEB_SERVER) ) {
-						throw gEt.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 					AddParamIfMissing("client_id",ConsumerKey);
 					// The code grant asks for "code". Implicit and web_server both ask for
@@ -1064,7 +1064,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 					for (int i=0; i<m_Hashtable.u(); i++)
 					{
-						gEz h = (gEz)m_Hashtable.B(i);
+						OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 						if(h.u())
 						{
 							authURL.lq(EncodeParam(h.W(), OauthVersion));
@@ -1083,16 +1083,16 @@ namespace System.Data.CData.OAuthUtilities {
 			return authURL.ToString();
 		}
 
-		public void ROPCToken(string TokenURL, string UN, string PW, string scope, IOj extraParams, bool UsingBasicAuth) {
+		public void ROPCToken(string TokenURL, string UN, string PW, string scope, OrderedNameMap extraParams, bool UsingBasicAuth) {
 
 			// Clears any user and password in the config before the request is built from it.
 			m_Config.yh("password", (string)null);
 			m_Config.yh("user", (string)null);
 
-			Ij HttpConfigObj = GetHTTPConfigObj(m_Config);
-			IN HttpPostData = new IN(HttpConfigObj);
+			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
+			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
-			ItP sb = new ItP();
+			TextBuilder sb = new TextBuilder();
 			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
 			sb.lq(data);
 
@@ -1109,7 +1109,7 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			IOF Iter = extraParams.N();
+			KeyCursor Iter = extraParams.N();
 			while(Iter.nM()) {
 				String Key = (String)Iter.nd();
 				sb.lq("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
@@ -1143,7 +1143,7 @@ namespace System.Data.CData.OAuthUtilities {
 			JwtAssertionParamName = L;
 		}
 
-		private static Ij GetHTTPConfigObj(IrX aConfig) {
+		private static HttpRequestSettings GetHTTPConfigObj(OperationItem aConfig) {
 			if (aConfig == null) {
 				return null;
 			}
@@ -1152,7 +1152,7 @@ namespace System.Data.CData.OAuthUtilities {
 			if (aConfig.ns("connectionpoolkey") <= 0) {
 				aConfig.yh("connectionpoolkey", "OAuthOputils");
 			}
-			return new Ij(aConfig);
+			return new HttpRequestSettings(aConfig);
 		}
 
 		private static string EncodeParam(string value, int version) {
@@ -1168,7 +1168,7 @@ namespace System.Data.CData.OAuthUtilities {
 	/// <summary>
 	/// Receives the request's events and ignores every one of them.
 	/// </summary>
-	internal sealed class NullOAuthEventHandler : IE, j {
+	internal sealed class NullOAuthEventHandler : IResponseEvents, j {
 
 		public void l(int code, string text) {
 		}

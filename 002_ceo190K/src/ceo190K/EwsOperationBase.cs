@@ -1,0 +1,346 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Globalization;
+    using System.Windows.Forms;
+    using System.Security.Authentication;
+
+    /// <summary>
+    /// Helpers for building Exchange web service requests.
+    /// </summary>
+    internal class EwsOperationBase
+    {
+        /// <summary>
+        /// The web request 
+        /// </summary>
+        public HttpRequestSettings m;
+        public OperationContext O;
+        /// <summary>
+        /// Creates the web request.   Ex Helper function
+        /// </summary>
+        public void H()
+        {
+            OperationItem webDataBaseProperties = O.qa();
+            this.m = new HttpRequestSettings(webDataBaseProperties);
+            if (AL.tS(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
+            {
+                this.m.xS("Bearer " + webDataBaseProperties.nX("token"));
+            }
+
+            this.m.xf(this.GetConnectionId(this.O));
+            this.m.lM(this.O.nU("server"));
+            this.m.xi("text/xml; charset=utf-8");
+            if (!AL.fM(this.O.nU("logfile")))
+            {
+                this.m.xT("TransferredRequest=On");
+            }
+            String recordtofile = this.O.nU("recordtofile");
+            if (!AL.fM(recordtofile))
+            {
+                this.m.xT("RecordToFile=\"" + recordtofile + "\"");
+            }
+        }
+        /// <summary>
+        /// Builds folder mapping xml request for traversal
+        /// </summary>
+        public String C(String vsrq, Boolean u, String MasterCategory)
+        {
+            String b = "";
+            /// Output for FIND REQUEST for 'DistinguishedFolderId Id'
+            if (u)
+            {
+                String availfolders = "";
+                availfolders = this.IsNewerThanExchange2010(MasterCategory) ? "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs" : "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,publicfoldersroot";
+                Object[] navpath = AL.OE(availfolders, false, ',');
+                for (int i = 0; i < navpath.Length; i++)
+                {
+                    String k = (String)navpath[i];
+                    if (vsrq.Equals("*"))
+                    {
+                        b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", k);
+                    }
+                    else
+                    {
+                        /// Changes for empty shared mailboxes. The calendar folder can be selected for empty shared mailboxes,
+                        /// so it is used when the folder is in the list of folders and a shared mailbox email is set.
+                        String[] selectedfolders = AL.OE(vsrq, false, ',');
+                        for (int j = 0; j < selectedfolders.Length; j++)
+                        {
+                            String i2 = (String)selectedfolders[j];
+                            if (k.Equals(i2))
+                            {
+                                if (!AL.fM(this.O.nU("sharedmailboxemail")))
+                                {
+                                    b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.nU("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
+                                }
+                                else
+                                {
+                                    b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", i2);
+                                }
+                                break;
+                            }
+                        }
+                    }
+                }
+            }
+            else
+            {
+                /// Output for FIND REQUEST for non 'DistinguishedFolderId Id'
+                Object[] navpath = AL.OE(vsrq, false, ',');
+                for (int k = 0; k < navpath.Length; k++)
+                {
+                    String newp = (String)navpath[k];
+                    b += AL.mb("        <t:FolderId Id=\"{0}\"/>\r\n", newp);
+                }
+            }
+            return b;
+        }
+        /// <summary>
+        /// Returns the connection id when it is enabled
+        /// </summary>
+        private String GetConnectionId(OperationContext OXa)
+        {
+            String o = null;
+            if (AL.tH(OXa.nU(""), false))
+            {
+                o = OXa.nU("connectionid");
+            }
+            return o;
+        }
+        /// <summary>
+        /// Builds the ExchangeImpersonation section for the FindFolder request
+        /// </summary>
+        public String Y(String ImpUser, String ImpType)
+        {
+            if (!AL.fM(ImpUser))
+            {
+                return AL.mb("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
+            }
+            return "";
+        }
+
+        /// <summary>
+        /// Specifies the traversal settings for the FindItem operation.
+        /// </summary>
+        protected internal String K()
+        {
+            String a = AL.tN(this.O.nU("traversal"), "Shallow");
+            if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
+            {
+                throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
+            }
+            return a;
+        }
+        /// <summary>
+        /// Builds the FieldURI and IndexedFieldURI elements for the request.
+        /// </summary>
+        /// <returns>String</returns>
+        public String Q(OperationContext properties)
+        {
+            String select = properties.nU("select");
+            String fielduri = "          <t:FieldURI FieldURI=\"{0}\" />\r\n";
+            String fieldindex = "          <t:IndexedFieldURI FieldURI=\"{0}\" FieldIndex=\"{1}\" />\r\n";
+            select = select.ToLower();
+            String b = "";
+            if ((select.IndexOf("itemid") > 0 && select.IndexOf("itemchangekey") > 0 && select.Length > "itemid".Length + ",".Length + "itemchangeky".Length) || (select.IndexOf("itemid") > 0 && select.Length > "itemid".Length) || (select.IndexOf("itemchangekey") > 0 && select.Length > "itemchangekey".Length) || select.Length > 0)
+            {
+                for (int i = 0; i < properties.ni("fieldname"); i++)
+                {
+                    String fieldname = properties.Un("fieldname", i).ToLower();
+                    if (!AL.fM(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
+                    {
+                        if (AL.fM(properties.Un("fieldindex", i)))
+                        {
+                            if (b.IndexOf(AL.mb(fielduri, properties.Un("fielduri", i))) < 0)
+                            {
+                                b += AL.mb(fielduri, properties.Un("fielduri", i));
+                            }
+                        }
+                        else
+                        {
+                            if (b.IndexOf(AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
+                            {
+                                b += AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
+                            }
+                        }
+                    }
+                }
+            }
+            return b;
+        }
+        /// <summary>
+        /// Returns the part of the response path that starts at the relationship
+        /// </summary>
+        public String u(String relationship, String response, String columnname)
+        {
+            Int32 indexvalue = response.IndexOf(relationship + "/");
+            String temp = StringHelpers.V(response, indexvalue);
+            Int32 openBracket = temp.IndexOf("[");
+            Int32 closeBracket = temp.IndexOf("]");
+            if (openBracket > 0 && closeBracket > 0 && !AL.fM(columnname))
+            {
+                temp = StringHelpers.V(temp, 0, openBracket);
+            }
+            return temp;
+        }
+        /// <summary>
+        /// Maps the table name to the classname
+        /// </summary>
+        public String N(String type)
+        {
+            if (type.ToLower().Equals("calendar"))
+            {
+                return "CalendarItem";
+            }
+            else if (type.ToLower().IndexOf("contact") > -1)
+            {
+                return "Contact";
+            }
+            else if (type.ToLower().Equals("tasks"))
+            {
+                return "Task";
+            }
+            else if (type.ToLower().Equals("folders"))
+            {
+                return "Folder";
+            }
+            else
+            {
+                return "Message";
+            }
+        }
+        /// <summary>
+        /// Fetches the item and shape element
+        /// Possibe values include: Calendar | Contacts | Misc Tasks
+        /// </summary>
+        public String A(String type)
+        {
+            if (type.ToLower().Equals("calendar") || type.ToLower().Equals("calendar_requiredattendees") || type.ToLower().Equals("calendar_optionalattendees"))
+            {
+                return "/Items/CalendarItem";
+            }
+            else if (type.ToLower().Equals("contacts"))
+            {
+                return "/Items/Contact";
+            }
+            else if (type.ToLower().Equals("tasks"))
+            {
+                return "/Items/Task";
+            }
+            else if (type.ToLower().Equals("folders"))
+            {
+                return "/Folders/Folder";
+            }
+            else if (AL.tS(type, "Calendar_ModifiedOccurrences"))
+            {
+                return "/Items/CalendarItem/ModifiedOccurrences/Occurrence";
+            }
+            return "/Items/Message";
+        }
+        /// <summary>
+        /// Extracts the recurrence rule during serialization
+        /// </summary>
+        public void D(OperationContext updateProperties, String type)
+        {
+            this.p(updateProperties, type, "");
+        }
+        /// <summary>
+        /// Extracts the recurrence rule during serialization
+        /// </summary>
+        public void p(OperationContext updateProperties, String type, String operation)
+        {
+            if (AL.fM(operation))
+            {
+                for (int i = 0; i < updateProperties.ni("fieldname"); i++)
+                {
+                    if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Type"))
+                    {
+                        this.D(updateProperties.Un("fieldvalue", i));
+                    }
+                    else if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
+                    {
+                        this.V(updateProperties.Un("fieldvalue", i));
+                    }
+                }
+            }
+            else
+            {
+                OrderedNameMap seData = new OrderedNameMap();
+                XmlItemReader recurRule = new XmlItemReader(updateProperties);
+                if (type.Equals("Calendar"))
+                {
+                    seData.j("", "rec_type");
+                    seData.j("", "rec_dur");
+                    recurRule.P(seData, "", false);
+                }
+                else if (type.Equals("Tasks"))
+                {
+                    seData.j("", "rec_type");
+                    seData.j("", "rec_dur");
+                    recurRule.P(seData, "", false);
+                }
+            }
+        }
+        /// <summary>
+        /// Assigns the Recurrence_Type extended prop
+        /// </summary>
+        public void D(String value)
+        {
+            this.recurrenceType = value;
+        }
+        /// <summary>
+        /// Assigns the Recurrence_Duration extended prop
+        /// </summary>
+        public void V(String value)
+        {
+            this.recurrenceDuration = value;
+        }
+        /// <summary>
+        /// Returns the Recurrence_Type extended prop
+        /// </summary>
+        public String Y()
+        {
+            if (AL.fM(this.recurrenceType))
+            {
+                throw new OperationException("ExchangeError", "Recurrence_Type field must be set.");
+            }
+            return this.recurrenceType;
+        }
+        /// <summary>
+        /// Returns the Recurrence_Duration extended prop
+        /// </summary>
+        public String Q()
+        {
+            if (AL.fM(this.recurrenceDuration))
+            {
+                throw new OperationException("ExchangeError", "Recurrence_Duration field must be set.");
+            }
+            return this.recurrenceDuration;
+        }
+        /// <summary>
+        /// Returns true if the server version is newer than Exchange 2010
+        /// </summary>
+        private Boolean IsNewerThanExchange2010(String mastercategory)
+        {
+            mastercategory = mastercategory.ToLower();
+            if (mastercategory.Equals("exchange2007") || mastercategory.Equals("exchange2007_sp1") || mastercategory.Equals("exchange2010") || mastercategory.Equals("exchange2010_sp1") || mastercategory.Equals("exchange2010_sp2"))
+            {
+                return false;
+            }
+            return true;
+        }
+
+        /// <summary>
+        /// Returns the recurrence type for extended properties add/update operations
+        /// </summary>
+        private String recurrenceType = "";
+        /// <summary>
+        /// Returns the recurrence duration for extended properties add/update operations
+        /// </summary>
+        private String recurrenceDuration = "";
+
+        public static String J = "M/d/yyyy h:mm:ss tt";
+    }
+}

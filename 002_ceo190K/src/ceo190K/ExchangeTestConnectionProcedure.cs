@@ -1,0 +1,37 @@
+using EvdeFen.Sql;
+
+namespace ceo190K{
+/// <summary>
+/// Exchange doesn't natively look at the structure of the data, it needs a view - so we peform a get object for a view definition, and stream that
+/// into the get views provider to format the results for uswith the schema
+/// </summary>
+internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation,IItemSink{
+  public void R(OperationContext connection){
+    w=connection;
+    B(connection,false);
+    
+    // The schema is read from a single inbox item fetched with select *, which serves as a sample
+    // of the view structure.
+    string folder = "inbox";//we use the schema 'view' query to build the cache
+  	int limit=1;
+    string select="*";//get everything from the respose
+  	r.yh("url", connection.nU("server"));
+  	r.yh("limit", limit+"");
+    r.yh("foldername",folder); 
+    r.yh("select",select); 
+    
+    e.Clear();
+    connection.ci(new FindItemOperation(),r,this);
+  }
+  
+  public string c(){
+    string info="";
+
+    return info;
+  }
+
+  public void Ut(OperationItem result){
+  }
+  
+}
+}

@@ -1,0 +1,198 @@
+using System;
+using System.Net.Sockets;
+
+namespace ceo190K  {
+	/// <summary>
+	/// Fetches attachments by ID, returns their fields and content, and can write each file into
+	/// AttachmentFolder.
+	/// </summary>
+	internal class GetAttachmentOperation : EwsOperationBase, IOperation {
+		public void R(OperationContext input) {
+			O = input;
+			XmlItemReader parser = new XmlItemReader(input);
+			parser.o("ews");
+			parser.A(true);
+			OrderedNameMap mappings = new OrderedNameMap();
+			this.H();
+
+			// Declare our variables
+			string serverVersion, impersonation, attachmentIds, separator;
+			string[] ids;
+			string idXml = "";
+			string attachmentIdsXml;
+			bool includeMimeContent = AL.tH(O.nU("IncludeMimeContent"), false);
+			string bodyType = O.nU("BodyType");
+			string attachmentShape = "";
+			string attachmentFolder = O.nU("AttachmentFolder");
+			// Overwrite is true unless set otherwise, so existing files are replaced by default.
+			bool overwrite = AL.tH(O.nU("Overwrite"), true);
+			HttpExchange request;
+			string response, contentType;
+
+			// Use the platform HTTP client
+			if (AL.x()) {
+				AL.mz(input, null);
+				m.xT("UsePlatformHTTPClient=true");
+			}
+			
+			// Check for any options sent in the query
+			serverVersion = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
+			impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+			attachmentIds = O.nU("AttachmentIDs");
+			// Commas are used as the separator whenever one is present; otherwise the list is
+			// split on semicolons.
+			separator = attachmentIds.Contains(",") ? "," : ";";
+			ids = AL.OR(attachmentIds, false, separator); // Split the attachment IDs into an array
+			foreach (String id in ids) {
+				idXml = idXml + "<t:AttachmentId Id=\"" + id + "\"/>\r\n";
+			}
+			attachmentIdsXml = "<AttachmentIds>\r\n" + idXml + "</AttachmentIds>\r\n";
+			// The AttachmentShape element is sent only when MIME content or a body type is asked
+			// for; otherwise the server's default shape is used.
+			if (includeMimeContent || !AL.fM(bodyType)) {
+				attachmentShape = AL.mb("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
+			}
+			
+			// Build our SOAP Request XML
+			request = new HttpExchange(m);
+			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
+			
+			response = "";
+			try {
+				response = new HttpRequestRunner().m(request);
+				contentType = request.M();
+
+				// Sanity check the response to make sure it is xml
+				if (contentType.ToLower().Contains("xml")) {
+					parser.V(contentType);
+				}
+				else {
+					throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
+				}
+
+				// Check if the call was successful or if we encountered an error
+				if (response.IndexOf("NoError") < 0) {
+					String responsePath = "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage";
+					mappings.j(responsePath + "/ResponseCode", "ResponseCode");
+					mappings.j(responsePath + "/MessageText", "MessageText");
+					parser.o("");
+					parser.P(mappings, responsePath, false);
+					parser.m(response);
+					SimpleList<OperationItem> rows = parser.Y();
+					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+				}
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
+
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/AttachmentId@Id", "AttachmentId");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Name", "Name");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentType", "ContentType");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentId", "ContentId");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentLocation", "ContentLocation");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Size", "Size");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/LastModifiedTime", "LastModifiedTime");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
+				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
+				parser.P(mappings, "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment", false);
+				parser.m(response);
+				parser.I();
+
+				
+				// Save attachments to file if requested
+				if (!AL.fM(attachmentFolder)) {
+					string folder = attachmentFolder;
+					// A backslash is added so the folder and file name join correctly.
+					if (!folder.EndsWith("\\")) {
+						folder += '\\';
+					}
+					for (int index = 0; index < parser.Y().f(); index++) {
+						// Only the leaf of the attachment name is kept, so a name that holds a
+						// path cannot write outside the chosen folder.
+						string fileName = GetLeafName(parser.Y().FP(index).nX("ews:name"));
+						
+						// Don't overwrite attachments when Overwrite false and file already exists
+						if (!overwrite && AL.Mf(folder + fileName)) {
+							int dot = fileName.LastIndexOf(".");
+							if (dot < 0) {
+								dot = fileName.Length;
+							}
+							string baseName = StringHelpers.V(fileName, 0, dot);
+							string extension = StringHelpers.V(fileName, dot);
+							int counter = 1;
+							string candidate = baseName + "(" + counter + ")" + extension;
+							while (AL.Mf(folder + candidate) == true) {
+								counter++;
+								candidate = baseName + "(" + counter + ")" + extension;
+							}
+							fileName = candidate;
+						}
+						// The content is decoded before it is written.
+						AL.k(input, AL.fz(parser.Y().FP(index).nX("ews:content")), folder + fileName);
+					}
+				}
+			}
+			catch (System.Exception ex) {
+				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
+					mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+					mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+					parser.o("");
+					parser.P(mappings, "/Envelope/Body/Fault", false);
+					parser.m(response);
+					SimpleList<OperationItem> rows = parser.Y();
+					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+				}
+				throw new WrappedOperationException(ex);
+			}
+			finally {
+				request.r();
+			}
+		}
+		
+		/// <summary>
+		/// Removes everything up to the last slash, backslash or colon, and turns "." or ".." into
+		/// an empty name; a null name is returned as null.
+		/// </summary>
+		private static string GetLeafName(string name) {
+			if (name == null) {
+				return name;
+			}
+			int slash = Math.Max(name.LastIndexOf('\\'), name.LastIndexOf('/'));
+			string leaf = slash >= 0 ? name.Substring(slash + 1) : name;
+			int colon = leaf.LastIndexOf(':');
+			if (colon >= 0) {
+				leaf = leaf.Substring(colon + 1);
+			}
+			if (leaf == "." || leaf == "..") {
+				leaf = "";
+			}
+			return leaf;
+		}
+		
+		/// <summary>
+		/// Anything that is not empty, "best" or "html" falls back to "Text".
+		/// </summary>
+		private String GetBodyType(string value) {
+			String bodyType = "";
+			
+			// Valid values are 'Best', 'HTML' or 'Text'. An empty value maps to 'Best'.
+			if (AL.fM(value)) {
+				bodyType = "Best";
+			}
+			else if (StringHelpers.I(value, "best")) {
+				bodyType = "Best";
+			}
+			else if (StringHelpers.I(value, "html")) {
+				bodyType = "HTML";
+			}
+			else {
+				bodyType = "Text";
+			}
+			return bodyType;
+		}
+		
+		public string c() {
+			return "";
+		}
+	}
+}

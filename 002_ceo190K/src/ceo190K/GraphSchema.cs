@@ -1,0 +1,829 @@
+using System;
+using System.ComponentModel;
+
+using EvdeFen.Sql;
+
+namespace ceo190K {
+  internal class GraphListViewsProcedure : ODataEntityLister, IOperation {
+    public void R(OperationContext output) {
+      dda = false;
+
+      i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+
+      i(output, "MessageAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+    }
+
+    public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
+      output.Ul("TableName", tableName);
+      output.Ul("other:TableRealName", tableName);
+      output.Ul("Description", tableName + " view for Outlook data provider.");
+
+      output.Ul("other:TableHref", href);
+      output.Ul("other:TableKind", kind);
+
+      if (AL.fM(supportsOffset) == false) {
+        output.Ul("other:SupportsOffset", supportsOffset);
+      }
+
+      if (AL.fM(expansionUrl) == false) {
+        output.Ul("other:ExpansionUrl", expansionUrl);
+      }
+
+      if (StringHelpers.I(tableName, "EventInstances")) {
+        output.Ul("other:requiredReferenceId", "true");
+      }
+
+      output.Ul("entity", entity);
+
+      output.qP();
+    }
+
+    public string c() {
+      TextBuilder mirorelEntity = new TextBuilder();
+
+      mirorelEntity.lq("<mirorel:info               desc='Lists the entities in OData.'>");
+      mirorelEntity.lq("<input name='*'         desc='There may be several inputs.' />");
+      mirorelEntity.lq("<output name='name'     desc='The name of the item.' />");
+      mirorelEntity.lq("<output name='href'     desc='The URL to the item.' />");
+      mirorelEntity.lq("<output name='kind'     desc='The kind of item.' />");
+      mirorelEntity.lq("</mirorel:info>");
+
+      return mirorelEntity.ToString();
+    }
+  }
+  internal class GraphMoveMailProcedure : GraphJsonProcedure {
+    private string resultPath;
+    public override void gs() {
+      resultPath = "/json/";
+
+      string url = w.nX("url");
+      string DestinationId = w.nX("DestinationId");
+      string MessageId = w.nX("MessageId");
+
+      g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/move";
+      M = "{\"DestinationId\":\"" + EscapeJson(DestinationId) + "\"}";
+    }
+
+    private static string EscapeJson(string value) {
+      System.Text.StringBuilder sb = new System.Text.StringBuilder();
+      foreach (char c in value ?? "") {
+        if (c == '"') {
+          sb.Append("\\\"");
+        } else if (c == '\\') {
+          sb.Append("\\\\");
+        } else if (c < 0x20) {
+          sb.Append("\\u").Append(((int)c).ToString("x4"));
+        } else {
+          sb.Append(c);
+        }
+      }
+      return sb.ToString();
+    }
+
+    public override void gJ() {
+      Vm writer = new Vm(dcy);
+      writer.m(false);
+      writer.D(Q, resultPath);
+    }
+  }
+  internal class GraphQueryTranslator : ODataQueryTranslator {
+    protected internal EvdeFen.Sql.TableInfo i;
+    protected internal string dju;
+    private string userId;
+    private string groupId;
+    private bool noCurrentUser;
+    public TypedHashtable<string, string> s = new TypedHashtable<string, string>();
+    protected internal EvdeFen.Sql.SqlParser djv = null;
+
+    public GraphQueryTranslator() {
+      PQ(true);
+      G("");
+    }
+    public GraphQueryTranslator(EvdeFen.Sql.SqlExpression criteria) {
+      PQ(true);
+      G("");
+      p(criteria);
+    }
+
+    private ExchangeDataConnection graph;
+    public void u(OperationContext input) {
+      ExchangeDataConnection connection = graph = (ExchangeDataConnection)input.nn("connection");
+      djv = (EvdeFen.Sql.SqlParser)input.nn("query");
+
+      dju = djv.GetStatement().GetTableName();
+      i = QueryHelpers.p(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
+
+      C = QueryHelpers.p(connection, dju);
+      LoadUserAndGroup(input);
+
+      djw = GraphHelpers.E(connection, dju);
+      if (djv.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE
+          || djv.GetStatementType() == EvdeFen.Sql.StatementType.DELETE) {
+        recordId = input.nU("id");
+      }
+    }
+    public string V(string tableName) {
+      if (AL.tS(tableName, "EventInstances") && s.ContainsKey("eventid")) {
+        return s.E("eventid");
+      }
+
+      if (s.ContainsKey("id")) {
+        return s.E("id");
+      }
+
+      return null;
+    }
+    public string D(string tableName) {
+      TextBuilder mirorelEntity = new TextBuilder();
+      if (AL.tS(tableName, "EventInstances")) {
+        mirorelEntity.lq("StartDateTime=");
+        mirorelEntity.lq(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
+        mirorelEntity.lq("&EndDateTime=");
+        mirorelEntity.lq(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
+        mirorelEntity.lq("&");
+      }
+
+      return mirorelEntity.ToString();
+    }
+
+    public void p(EvdeFen.Sql.SqlExpression expression) {
+      if (expression is EvdeFen.Sql.SqlCondition) {
+        EvdeFen.Sql.SqlCondition sqlCondition = (EvdeFen.Sql.SqlCondition)expression;
+        p(sqlCondition.GetLeft());
+        p(sqlCondition.GetRight());
+      } else if (expression is EvdeFen.Sql.SqlCriteria) {
+        EvdeFen.Sql.SqlCriteria sqlCriteria = (EvdeFen.Sql.SqlCriteria)expression;
+
+        if (sqlCriteria.GetLeft() is EvdeFen.Sql.SqlGeneralColumn
+            && sqlCriteria.GetRight() is EvdeFen.Sql.SqlValueExpression) {
+          string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetRight()).Evaluate().GetValueAsString(null);
+          if (v != null) {
+            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName().ToLower(), v);
+          }
+        } else if (sqlCriteria.GetRight() is EvdeFen.Sql.SqlGeneralColumn
+            && sqlCriteria.GetLeft() is EvdeFen.Sql.SqlValueExpression) {
+          string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetLeft()).Evaluate().GetValueAsString(null);
+          if (v != null) {
+            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName().ToLower(), v);
+          }
+        }
+      }
+    }
+
+    protected internal override bool tO(EvdeFen.Sql.SqlExpression left, ComparisonType op, EvdeFen.Sql.SqlExpression right) {
+      return true;
+    }
+
+    public string B() {
+      return GraphHelpers.V(graph) + m() + BuildStatementPath();
+    }
+
+    protected internal string m() {
+      string result = "";
+
+      if (((C.H("userId") || C.H("groupId")) && AL.fM(userId) == false && !"me".Equals(userId))
+        || AL.fM(groupId) == false) {
+
+        useHref = true;
+        hrefType = "entityhref";
+        if (AL.fM(groupId) == false) {
+          result += "groups/" + groupId + "/";
+        } else if (AL.fM(userId) == false) {
+          result += "users/" + userId + "/";
+        }
+      } else if (!noCurrentUser && !AL.tS(dju, "users") && !AL.tS(dju, "groups")) {
+        result += "me/";
+      }
+      return result;
+    }
+    private string BuildStatementPath() {
+      EvdeFen.Sql.StatementType type = djv.GetStatementType();
+
+      string result;
+      if (type.Equals(EvdeFen.Sql.StatementType.SELECT)) {
+        result = Y();
+      } else if (type.Equals(EvdeFen.Sql.StatementType.INSERT)) {
+        result = BuildInsertPath();
+      } else if (type.Equals(EvdeFen.Sql.StatementType.UPDATE) || type.Equals(EvdeFen.Sql.StatementType.DELETE)) {
+        result = BuildUpdatePath();
+      } else
+        result = "";
+
+      return result;
+    }
+    protected internal string Y() {
+      string result = "";
+
+      string entityId = V(dju);
+      if (djw != null && AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
+          djw.GetColumnName())) == false) {
+        referencedColumns.Add(djw.GetColumnName());
+        if (AL.j(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
+          result = i.GetExtraInfo("other:ExpansionUrl")
+            .Replace("{" + djw.GetColumnName() + "}",
+              QueryHelpers.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
+
+          hrefType = "entityhref";
+          useHref = true;
+        }
+      } else if (djw != null &&
+        AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
+        AL.tH(i.GetExtraInfo("other:requiredReferenceId"), false)) {
+        throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
+      } else {
+        result = dju.ToLower();
+      }
+
+      if (AL.fM(entityId) == false) {
+        string sr;
+        hrefType = "id";
+        if (AL.tS(dju, "EventInstances")) {
+          if (s.ContainsKey("start_datetime") == false) {
+            throw GraphResources.K("500", "Column {0} is required", "Start_DateTime");
+          }
+          if (s.ContainsKey("end_datetime") == false) {
+            throw GraphResources.K("500", "Column {0} is required", "End_DateTime");
+          }
+
+          sr = D(dju);
+          result += '?' + sr;
+          hrefType = "direct";
+          tableKind = "EntitySet";
+        } else {
+          result += '/' + entityId;
+          useHref = true;
+          tableKind = "Singleton";
+        }
+      }
+
+      return result;
+    }
+    private string BuildInsertPath() {
+      string result = "";
+
+      if (djw != null) {
+        EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlColumn> cols = djv.GetStatement().GetColumns(djw.GetColumnName(), djw.GetColumnAlias());
+        if (cols.Size() == 1) {
+          string v = cols.Get(0).IsValueNull() ? "" : cols.Get(0).GetValueExpr().Evaluate().GetValueAsString("");
+          if (AL.fM(v) == false) {
+            result = AL.Oy(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
+            result = AL.Oy(result, "/" + dju.ToLower(), "");
+          }
+        }
+      }
+
+      return result;
+    }
+    private string BuildUpdatePath() {
+      if (AL.fM(recordId)) {
+        if (AL.fM(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
+          recordId = QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id");
+        } else {
+          throw GraphResources.K("500", "Column {0} is required", "Id");
+        }
+      }
+
+      return dju.ToLower() + "/" + recordId;
+    }
+
+    protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
+      if (!(AL.fM(column.GetExtraInfo("References")) && AL.fM(column.GetReference()))) {
+        return;
+      }
+      base.eq(column, name, builder, values);
+    }
+    internal EvdeFen.Sql.ColumnInfo djw = null;
+    private string recordId = null;
+
+    private void LoadUserAndGroup(OperationContext input) {
+      ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
+      noCurrentUser = GraphSignIn.r(connection);
+
+      if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
+        throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
+      }
+
+      if (djv.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
+        userId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "UserId");
+        groupId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "GroupId");
+      } else {
+        userId = input.nU("userId");
+        groupId = input.nU("groupId");
+      }
+
+      if (AL.fM(userId) && AL.fM(groupId)) {
+        userId = connection.GetConnectionProperty("UserId");
+        groupId = connection.GetConnectionProperty("GroupId");
+      }
+    }
+
+    public string W() {
+      return hrefType;
+    }
+
+    public string r() {
+      return tableKind;
+    }
+
+    public bool S() {
+      return useHref;
+    }
+
+    private string hrefType = "";
+    private string tableKind = "";
+    private bool useHref = false;
+    public string[] j() {
+      return referencedColumns.Q();
+    }
+
+    private SimpleList<string> referencedColumns = new SimpleList<string>();
+    private bool enabled = true;
+    public bool A() {
+      return enabled;
+    }
+
+  }
+  internal class DependencyFilterDataAccess : EvdeFen.Sql.ProxyIDataAccess {
+    protected internal ExchangeDataConnection i = null;
+    protected internal TypedHashtable<string, ColumnCondition> dke = new TypedHashtable<string, ColumnCondition>();
+
+    public bool j = false;
+
+    public DependencyFilterDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
+      : base(connection, dataAccess) {
+      i = (ExchangeDataConnection)connection;
+    }
+
+    public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
+      if (!i.bQ()) {
+        B(query);
+        return base.ExecuteQuery(query, parameters, maxRows);
+      }
+
+      return base.ExecuteQuery(query, parameters, maxRows);
+    }
+    public virtual void B(EvdeFen.Sql.SQLQuery query) {
+      if (query.GetQuery().GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
+        EvdeFen.Sql.SqlQueryStatement sqlQueryStatement = query.GetQuery().GetSelect();
+        
+        if (sqlQueryStatement.GetTable() != null) {
+          B(query, sqlQueryStatement.GetTable().GetName(), sqlQueryStatement.GetTable().GetAlias());
+
+          EvdeFen.Sql.SqlJoin join;
+          foreach (EvdeFen.Sql.SqlJoin current in sqlQueryStatement.GetJoins()) {
+            join = current;
+            B(query, join.GetTable().GetName(), join.GetTable().GetAlias());
+          }
+        }
+      }
+
+      dke = new TypedHashtable<string, ColumnCondition>();
+    }
+    public virtual void B(EvdeFen.Sql.SQLQuery query, string tableName, string alias) {
+      EvdeFen.Sql.SqlExpression criteria = query.GetQuery().GetSelect().GetCriteria();
+
+      if (criteria != null) {
+        Y(criteria, alias);
+      }
+
+      SimpleList<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
+      if (theTable != null && theTable.f() > 0) {
+        bool theResult = false;
+
+        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
+          while (current.MoveNext()) {
+            if (IsFilteredFor(alias, current.Current.K)) {
+              theResult = true;
+              break;
+            }
+          }
+        }
+
+
+        if (theResult == false) {
+          DependencyFilterDataAccess.TableDependency qm = theTable.FP(0);
+
+          TextBuilder sb = new TextBuilder();
+          if (AL.fM(qm.x)) {
+            sb.lq("Select * From Dummy {4}");
+          } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
+            sb.lq("Select * From Dummy WHERE {0}.{1} IN ('").lq(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).lq("')");
+          } else if (qm.i != null && qm.i.Length > 0) {
+            sb.lq("Select * From Dummy WHERE {0}.{1} IN (");
+            for (int index = 0; index < qm.i.Length; index++) {
+              sb.lq((index == 0 ? "" : ",")).lq("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
+
+            }
+            sb.lq(")");
+          } else {
+            sb.lq(
+              "Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
+          }
+
+          string sql = AL.mb(sb.ToString(), alias, qm.K, qm.x, qm.r, AL.tN(qm.S, ""));
+
+          EvdeFen.Sql.SqlParser selp = EvdeFen.Sql.SqlParser.Parse(sql);
+
+          query.GetQuery().GetStatement()
+            .AddCondition(selp.GetSelect().GetCriteria());
+        }
+      }
+    }
+    public virtual bool Y(EvdeFen.Sql.SqlExpression expression, string alias) {
+      if (expression is EvdeFen.Sql.SqlCondition) {
+        EvdeFen.Sql.SqlCondition sqlCondition = (EvdeFen.Sql.SqlCondition)expression;
+
+        if (this.j == false || sqlCondition.GetLogicOp() == EvdeFen.Sql.SqlLogicalOperator.And) {
+          Y(sqlCondition.GetLeft(), alias);
+          Y(sqlCondition.GetRight(), alias);
+        }
+      } else if (expression is EvdeFen.Sql.SqlConditionNot) {
+        return Y(((EvdeFen.Sql.SqlConditionNot)expression).GetCondition(), alias);
+      } else {
+        if (expression is EvdeFen.Sql.SqlCriteria) {
+          EvdeFen.Sql.SqlCriteria sqlCriteria = (EvdeFen.Sql.SqlCriteria)expression;
+
+          EvdeFen.Sql.ComparisonType comparison = sqlCriteria.GetOperator();
+          if (m(comparison)) {
+            EvdeFen.Sql.SqlGeneralColumn column = null;
+            EvdeFen.Sql.SqlExpression value;
+
+            if (sqlCriteria.GetLeft() is EvdeFen.Sql.SqlGeneralColumn) {
+              column = (EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft();
+              value = sqlCriteria.GetRight();
+            } else if (sqlCriteria.GetRight() is EvdeFen.Sql.SqlGeneralColumn) {
+              column = (EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight();
+              value = sqlCriteria.GetLeft();
+            } else {
+              value = null;
+            }
+
+            if (column != null && value != null) {
+              ColumnCondition filter = new ColumnCondition();
+              filter.x(column.GetColumnName());
+              filter.j(value.Evaluate().GetValueAsString(null));
+              filter.H(column.GetTable());
+              filter.S(comparison);
+              dke.tk(filter.Y().ToLower(), filter);
+            }
+          }
+        }
+      }
+      return false;
+    }
+    public virtual bool m(EvdeFen.Sql.ComparisonType comparison) {
+      return comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
+    }
+    private bool IsFilteredFor(string alias, string columnName) {
+      ColumnCondition theColumn = dke.E(AL.tN(columnName, "").ToLower());
+      bool theResult;
+
+      if (theColumn == null) {
+        theResult = false;
+      } else {
+        theResult = (theColumn.T() == null) || AL.tS(theColumn.T().GetAlias(), alias);
+      }
+      return theResult;
+    }
+    public virtual SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      return null;
+    }
+
+    public sealed class TableDependency {
+      public string K;
+      public string x;
+      public string r;
+      public string A;
+      public string S;
+      public string[] i;
+      public TableDependency(string column, string targetTable, string targetColumn)
+        : this(column, targetTable, targetColumn, null, null) {
+      }
+      public TableDependency(string column, string targetTable, string targetColumn, string propertyName, string filter) {
+        K = column;
+        x = targetTable;
+        r = targetColumn;
+        A = propertyName;
+        S = filter;
+      }
+    }
+  }
+  internal class GraphDependencyFilterDataAccess : DependencyFilterDataAccess {
+    private EvdeFen.Sql.SqlQueryStatement statement;
+    private EvdeFen.Sql.IDataConnection connection = null;
+    private bool dependencyAdded = false;
+
+    public GraphDependencyFilterDataAccess(EvdeFen.Sql.IDataConnection connection, EvdeFen.Sql.IDataAccess dataAccess)
+      : base(connection, dataAccess) {
+      this.j = true;
+      this.connection = connection;
+    }
+
+    public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
+      this.statement = query.GetQuery().GetSelect();
+      return base.ExecuteQuery(query, parameters, maxRows);
+    }
+    public override SimpleList<DependencyFilterDataAccess.TableDependency> ay(string tableName) {
+      SimpleList<DependencyFilterDataAccess.TableDependency> result = new SimpleList<DependencyFilterDataAccess.TableDependency>();
+
+      if (this.statement != null) {
+        EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.E(connection, statement.GetTableName());
+
+        if (RequiresDependency(columnInfo, statement)) {
+          DependencyFilterDataAccess.TableDependency qm = new DependencyFilterDataAccess.TableDependency(columnInfo.GetColumnName(),
+                      AL.mt(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
+          Q(qm);
+          result.Add(qm);
+          dependencyAdded = true;
+        }
+      }
+      return result;
+    }
+
+    private bool RequiresDependency(EvdeFen.Sql.ColumnInfo column, EvdeFen.Sql.SqlQueryStatement queryStatement) {
+      if (connection == null || column == null) {
+        return false;
+      }
+
+      bool gv = queryStatement.GetCriteria() == null || !dke.ContainsKey(column.GetColumnName().ToLower());
+
+      for (int index = 0; index < directTables.Length; index++) {
+        if (AL.tS(queryStatement.GetTableName(), directTables[index])) {
+          return gv;
+        }
+      }
+
+      bool c1 = !dependencyAdded && AL.tH(column.GetExtraInfo("other:reflectvalue"), false);
+      bool c2 = (queryStatement.GetColumns(column.GetColumnName(), column.GetColumnAlias()).Size() != 0);
+      bool c3 = AL.tH(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
+      return column != null && c1 && (c2 || c3) && gv;
+    }
+    public void Q(DependencyFilterDataAccess.TableDependency reference) {
+      string[] theArray = {"UserId", "GroupId"};
+
+      for (int index = 0; index < theArray.Length; index++) {
+        string property = theArray[index];
+        if (dke.ContainsKey(property.ToLower())
+            || AL.fM(connection.GetConnectionProperty(property)) == false) {
+          string value = AL.fM(connection.GetConnectionProperty(property))
+            ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
+
+          reference.S = "WHERE " + property + "='" + AL.tN(value, "").Replace("'", "''") + "'";
+
+          break;
+        }
+      }
+    }
+    private static string[] directTables = new string[] {"Events", "EventAttachments", "MessageAttachments"};
+  }
+
+  internal class GraphResources : IMessageTable {
+
+    private TypedHashtable<string, string> translations = null;
+
+    protected internal GraphResources() {
+      translations = new TypedHashtable<string, string>();
+      translations.tk("Column {0} is required", "");
+      translations.tk("Operator {0} not supported", "");
+    }
+    public string v(string language, string message) {
+      string result = message;
+
+      if (language.Equals(MessageLanguage.asi)) {
+        string theReplace = translations.E(message);
+        if (AL.fM(theReplace) == false) {
+          result = theReplace;
+        }
+      }
+      return result;
+    }
+
+    public static OperationException K(string code, string message, params object[] args) {
+      return MessageLanguage.B(dkf, code, message, args);
+    }
+    public static GraphResources dkf = new GraphResources();
+  }
+
+  internal class GraphCapabilityEvaluator : QueryCapabilityEvaluator {
+    private EvdeFen.Sql.SqlQueryStatement statement = null;
+    protected internal override IQueryEvaluationResult UF(SqlQueryStatement queryStatement) {
+      v = true;
+      dfl = "none";
+      statement = queryStatement;
+      return base.UF(queryStatement);
+    }
+
+    protected internal override bool Ub(SqlColumn column) {
+      bool result = true;
+
+      if (column is SqlFormulaColumn &&
+          AL.tS(column.GetColumnName(), "count")) {
+        result = false;
+      } else {
+        result = base.Ub(column);
+      }
+
+      return result;
+    }
+
+    protected internal override bool Uh(EvdeFen.Sql.SqlExpression expression) {
+      if (AL.tS(p.GetName(), "EventInstances")) {
+        return false;
+      }
+
+      return base.Uh(expression);
+    }
+    protected internal override bool Un(EvdeFen.Sql.SqlOrderSpec orderSpec) {
+      if (AL.tS(p.GetName(), "EventInstances")) {
+        return false;
+      }
+
+      return base.Un(orderSpec);
+    }
+  }
+  internal abstract class QuerySlicerBase : IQuerySlicer {
+    protected internal EvdeFen.Sql.IDataConnection T;
+
+    protected internal TypedHashtable<string, string[]> m =
+      new TypedHashtable<string, string[]>();
+    protected internal TypedHashtable<string, ColumnCondition> O =
+      new TypedHashtable<string, ColumnCondition>();
+    protected internal int K = -1;
+    protected internal string i;
+    public abstract void gk();
+    public EvdeFen.Sql.SQLQuery[] cd(ExchangeDataConnection connection, EvdeFen.Sql.SQLQuery query) {
+      if (connection.bQ()) {
+        return null;
+      }
+
+      T = connection;
+      EvdeFen.Sql.SqlParser theQuery = query.GetQuery();
+
+      EvdeFen.Sql.SQLQuery[] theResult = null;
+      if (theQuery.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
+        i = theQuery.GetStatement().GetTableName().ToLower();
+
+        this.ApplyFilters((EvdeFen.Sql.SqlParser)theQuery.Clone());
+        gk();
+
+        this.SplitByColumnValues(query);
+
+        if (splitQueries.f() > 0) {
+          theResult = splitQueries.m(typeof(EvdeFen.Sql.SQLQuery));
+          splitQueries.Clear();
+        }
+
+        m.Clear();
+        O.Clear();
+      }
+
+      return theResult;
+    }
+
+    private SimpleList<EvdeFen.Sql.SQLQuery> splitQueries
+      = new SimpleList<EvdeFen.Sql.SQLQuery>();
+    private void SplitByColumnValues(EvdeFen.Sql.SQLQuery query) {
+      EvdeFen.Sql.SqlParser theQuery = query.GetQuery();
+
+      if (HasSplitColumns(i)) {
+        EvdeFen.Sql.SqlConditionNode criteria = theQuery.GetSelect().GetCriteria();
+
+        if (criteria != null) {
+          //there may be several assignable fields
+          string[] arrayOfStrings = m.E(i);
+
+          for (int index = 0; index < arrayOfStrings.Length; index++) {
+            //loop .. for each column to assign
+            string theCol = arrayOfStrings[index];
+
+            SimpleList<string> columnValues = new SimpleList<string>();
+
+            if (K > 0) {
+              QueryHelpers.H(criteria, columnValues, theCol, K);
+            } else {
+              QueryHelpers.D(criteria, columnValues, theCol);
+            }
+
+            if (columnValues.f() > 0) {
+              using (ICursor<string> current = columnValues.C()) {
+                while (current.MoveNext()) {
+                  string theValue = current.Current;
+
+                  try {
+                    ColumnConditionModifier n = new ColumnConditionModifier(theCol, theValue, K);
+
+                    //create a copy of the initial query and modify it based on that value
+                    EvdeFen.Sql.SqlParser sqlp = (EvdeFen.Sql.SqlParser)theQuery.Clone();
+                    n.Modify(sqlp);
+
+                    splitQueries.Add(new EvdeFen.Sql.SQLQuery(sqlp, 1));
+                  } catch (System.Exception ex) {
+                    throw new OperationException("", AL.QK(ex));
+                  }
+                }
+              }
+
+              break;
+            }
+          }
+        }
+      }
+    }
+
+    private bool HasSplitColumns(string tableName) {
+      return m.ContainsKey(tableName);
+    }
+    private void ApplyFilters(EvdeFen.Sql.SqlParser parser) {
+      ColumnConditionModifier goi = new ColumnConditionModifier(O);
+      try {
+        goi.Modify(parser);
+      } catch (System.Exception ey) {
+        throw new OperationException("", AL.QK(ey));
+      }
+    }
+  }
+
+  internal class GraphQuerySlicer : QuerySlicerBase {
+    public override void gk() {
+      m.tk("events", new string[]{"calendarId"});
+      m.tk("calendars", new string[] {"calendarGroupId"});
+      m.tk("messages", new string[] {"parentFolderId"});
+
+      m.tk("messageattachments", new string[] {"messageId"});
+      m.tk("eventattachments", new string[] {"eventId"});
+    }
+  }
+  internal class GraphReplyToMessageProcedure : GraphJsonProcedure {
+    public override void gs() {
+      string url = w.nX("url");
+      string Comment = w.nX("Comment");
+      bool toAll = AL.tH(w.nX("toAll"), false);
+      string MessageId = w.nX("MessageId");
+      string json = "{\"comment\":\"" + EscapeJson(Comment) + "\"}";
+      
+      g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/reply" + (toAll ? "All" : "");
+      M = json;
+    }
+
+    private static string EscapeJson(string value) {
+      System.Text.StringBuilder sb = new System.Text.StringBuilder();
+      foreach (char c in value ?? "") {
+        if (c == '"') {
+          sb.Append("\\\"");
+        } else if (c == '\\') {
+          sb.Append("\\\\");
+        } else if (c < 0x20) {
+          sb.Append("\\u").Append(((int)c).ToString("x4"));
+        } else {
+          sb.Append(c);
+        }
+      }
+      return sb.ToString();
+    }
+  }
+
+  internal class GraphRespondToEventProcedure : GraphJsonProcedure {
+    internal static byte[] sm;
+    public override void gs() {
+      string url = w.nX("url");
+      string responseType = w.nX("ResponseType");
+      string eventId = w.nX("EventId");
+      bool sendResponse = AL.tH(w.nX("SendResponse"), true);
+      string comment = w.nX("Comment");
+
+      if (AL.fM(eventId)) {
+        throw GraphResources.K("500", "Column {0} is required", "EventId");
+      }
+
+      if (AL.tS(responseType, "Accept")) {
+        responseType = "accept";
+      } else if (AL.tS(responseType, "Decline")) {
+        responseType = "decline";
+      } else {
+        throw GraphResources.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);
+      }
+      string json = "{\"sendResponse\":" + (sendResponse ? "true" : "false");
+      json += AL.fM(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
+      
+      g = url + O + "events/" + Uri.EscapeDataString(eventId) + "/" + responseType;
+      M = json;
+    }
+
+    private static string EscapeJson(string value) {
+      System.Text.StringBuilder sb = new System.Text.StringBuilder();
+      foreach (char c in value ?? "") {
+        if (c == '"') {
+          sb.Append("\\\"");
+        } else if (c == '\\') {
+          sb.Append("\\\\");
+        } else if (c < 0x20) {
+          sb.Append("\\u").Append(((int)c).ToString("x4"));
+        } else {
+          sb.Append(c);
+        }
+      }
+      return sb.ToString();
+    }
+  }
+}

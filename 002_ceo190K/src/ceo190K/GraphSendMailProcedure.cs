@@ -1,0 +1,112 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    /// <summary>
+    /// Sends a new mail message or an existing draft through Microsoft Graph.
+    /// </summary>
+    internal class GraphSendMailProcedure : GraphJsonProcedure
+    {
+        /// <summary>
+        /// Builds the request that sends the mail message.
+        /// </summary>
+        public override void gs()
+        {
+            String x = w.nX("url");
+            /// Build JSON to send email
+            String idv = w.nX("Id");
+            String AttachmentsJSONv = AL.tN(w.nX("Attachments"), "");
+            Boolean fe = AL.fM(w.nX("FileName"));
+            if (!fe)
+            {
+                String FileAttachment = w.nX("FileName") + ",";
+                fe = AL.fM(w.nX("LocalFile"));
+                if (!fe)
+                {
+                    FileAttachment += "@" + w.nX("LocalFile");
+                }
+                else
+                {
+                    FileAttachment += w.nX("ContentBytes");
+                }
+                AttachmentsJSONv = FileAttachment + ";" + AttachmentsJSONv;
+            }
+
+            String[] fin = new String[] { "Subject", "Content", "ToRecipients" };
+            String[] mapped = new String[] { "Subject", "Body/Content", "ToRecipients" };
+
+            JsonPathWriter FormatJSON = new JsonPathWriter();
+            FormatJSON.B(false);
+            fe = !AL.fM(idv);
+            if (!fe)
+            {
+            for (int i = 0; i < fin.Length; i++)
+            {
+                fe = AL.fM(w.nX(fin[i]));
+                if (!fe)
+                {
+                    String val = w.nX(fin[i]);
+
+                    fe = !fin[i].Equals("ToRecipients");
+                    if (!fe)
+                    {
+                        String[] arr = AL.mA(w.nX(fin[i]), ";");
+                        val = "[";
+                        foreach (String s in arr)
+                        {
+                            val = val + "{ \"emailAddress\": { \"address\" : \"" + s + "\" } }" + ",";
+                        }
+                        val = val + "]";
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.F, false);
+                    }
+                    else
+                    {
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.w, false);
+                    }
+                }
+            }
+
+            fe = AL.fM(AttachmentsJSONv);
+            if (!fe)
+            {
+                String[] arrV = AL.mA(AttachmentsJSONv, ";");
+                String attJSON = "[";
+                foreach (String s in arrV)
+                {
+                    fe = AL.fM(s);
+                    if (!fe)
+                    {
+                        String[] arrA = AL.mA(s, ",");
+                        attJSON = attJSON + "{ \"@odata.type\": \"#Microsoft.OutlookServices.FileAttachment\", \"Name\": \"" + arrA[0] + "\", \"ContentBytes\": \"";
+                        fe = !arrA[1].StartsWith("@");
+                        if (!fe)
+                        {
+                            String file = arrA[1].Substring(1);
+                            Byte[] FileBytes = AL.T((IByteSource)AL.A(dcy, file));
+                            attJSON = attJSON + AL.fN(FileBytes);
+                        }
+                        else
+                        {
+                            attJSON = attJSON + arrA[1];
+                        }
+                        attJSON = attJSON + "\"},";
+
+                    }
+                }
+                attJSON = attJSON + "]";
+                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.F, false);
+            }
+
+            this.g = x + O + "sendMail";
+            this.M = FormatJSON.ToString();
+            }
+            else
+            {
+                this.g = x + O + "messages/" + idv + "/send";
+            }
+        }
+    }
+}

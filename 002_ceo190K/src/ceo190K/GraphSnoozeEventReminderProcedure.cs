@@ -1,0 +1,46 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    /// <summary>
+    /// Snoozes the reminder of an event through Microsoft Graph.
+    /// </summary>
+    internal class GraphSnoozeEventReminderProcedure : GraphJsonProcedure
+    {
+        /// <summary>
+        /// Builds the request for the SnoozeEventReminder method.
+        /// </summary>
+        public override void gs()
+        {
+            String x = w.nX("url");
+            /// Build the request for the SnoozeEventReminder method
+            String EventId = w.nX("EventId");
+            if (AL.fM(EventId))
+            {
+                Object[] args;
+                
+                args = new Object[] { "EventId" };
+                throw GraphResources.K("500", "Column {0} is required", args);
+            }
+
+            String localTime = w.nX("dateTime");
+            String timeZone = w.nX("timeZone");
+            if (AL.fM(localTime) || AL.fM(timeZone))
+            {
+                Object[] args;
+                
+                args = new Object[] { "DateTime and TimeZone" };
+                throw GraphResources.K("500", "Columns {0} are required", args);
+            }
+            ServiceDateTime prompt = ServiceDateTime.j(localTime);
+            localTime = prompt.yj("");
+            String content = "{ \n \"newReminderTime\": { \n \"dateTime\": \" " + localTime + "\", \n \"timeZone\": \"" + timeZone + "\" \n }\n}";
+
+            this.g = x + O + "events/" + EventId + "/snoozeReminder";
+            this.M = content;
+        }
+    }
+}

@@ -1,0 +1,51 @@
+namespace ceo190K
+{
+    using System;
+    using EvdeFen;
+    using System.Data.Common;
+    using System.Windows.Forms;
+
+    /// <summary>
+    /// Tests the connection to Microsoft Graph.
+    /// </summary>
+    internal class GraphTestConnectionProcedure : ODataTestConnectionOperation, IOperation
+    {
+        /// <summary>
+        /// Authenticates and sends a test request to Microsoft Graph.
+        /// </summary>
+        public void R(OperationContext connectionProperties)
+        {
+            base.L(connectionProperties);
+            this.dde = "4.0";
+            GraphHelpers.I(this.w);
+
+            String uri = GraphHelpers.V(this.ddd) + "me";
+            if (GraphSignIn.r(this.ddd))
+            {
+                uri = GraphHelpers.V(this.ddd) + "users?$top=1";
+            }
+
+            HttpRequestSettings r1 = new HttpRequestSettings(this.w);
+            HttpExchange pingD = new HttpExchange(r1);
+            r1.u("application/json");
+            r1.xS("Bearer " + this.w.nX("oauthaccesstoken"));
+            r1.xi("application/json");
+            r1.lM(uri);
+            try
+            {
+                pingD.y();
+            }
+            finally
+            {
+                pingD.r();
+            }
+        }
+
+        public String c()
+        {
+            String psXV = null;
+
+            return psXV;
+        }
+    }
+}

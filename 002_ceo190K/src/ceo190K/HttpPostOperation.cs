@@ -1,0 +1,208 @@
+namespace ceo190K {
+	using System;
+	internal class HttpPostOperation : HttpOperationBase, IOperation {
+		public string c() {
+			string info;
+			string[] parts = new string[7];
+			parts[0] = "<mirorel:info desc='Post data to a URL using the HTTP post method.'>";
+			parts[1] = HttpOperationHelpers.g;
+			parts[2] = HttpOperationHelpers.e;
+			parts[3] = HttpOperationHelpers.w;
+			parts[4] = "<input name=header:name#            desc='The name for each custom header to pass with the request.' /><input name=header:value#           desc='The value for each custom header to pass with the request.' />";
+			parts[5] = HttpOperationHelpers.y;
+			parts[6] = "<input name=url                 desc='The destination URL.' default='' required='true'/><input name=postdata            desc='Data to include in the post. Use file:// followed by a file path to post the contents of a file.' default='' /><input name=contenttype         desc='The content type for the post. Default is application/x-www-form-urlencoded' /><input name=formencoding        desc='When encoding paramname# and paramvalue#, the format to use.' values='URLENCODED,FORMDATA' default='URLENCODED'/><input name=method              desc='The HTTP Method.' default='POST' value='POST,PUT,PATCH' /></mirorel:info>";
+			info = string.Concat(parts);
+			return info;
+		}
+		public void R(OperationContext context) {
+			this.A(context);
+		}
+		protected override void ct(OperationContext context) {
+			string method = context.nU("method");
+			bool check = !AL.tL(method, "POST") || !AL.x();
+			if (!check) {
+				AL.mz(context, null);
+			}
+
+			this.u = context;
+			HttpRequestSettings request = HttpOperationHelpers.r(context);
+			HttpExchange client = new HttpExchange(request);
+			string postData = context.nU("postdata");
+			check = !AL.fM(postData);
+			if (!check) {
+				postData = context.nU("putdata");
+			}
+
+			string contentType = context.nU("contenttype");
+			string version = context.nU("version");
+			TextBuilder body = new TextBuilder();
+			check = !AL.fM(postData);
+			if (!check) {
+				check = context.ni("paramname") <= 0;
+				if (!check) {
+					int nameCount = context.ni("paramname");
+					int valueCount = context.ni("paramvalue");
+					check = nameCount == valueCount;
+					if (!check) {
+						throw new WrappedOperationException("Mismatch between the paramname and paramvalue parameters.");
+					}
+
+					bool formData = AL.tS(context.nU("formencoding"), "FORMDATA");
+					check = !formData;
+					if (!check) {
+						request.xe("MULTIPARTFORMDATA");
+					}
+
+					for (int index = 0; index < nameCount; index++) {
+						string name = context.Un("paramname", index);
+						string value = context.Un("paramvalue", index);
+						check = !formData;
+						if (!check) {
+							check = !value.StartsWith("file:///");
+							if (!check) {
+								try {
+									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.V(value, "file:///".Length))));
+								}
+								catch (Exception ) {
+									throw new WrappedOperationException("Unable to open the file.");
+								}
+							}
+							else {
+								client.D(name, value);
+							}
+						}
+						else {
+							check = !value.StartsWith("file:///");
+							if (!check) {
+								throw new WrappedOperationException("file:///filename is only supported for FORMDATA formencoding (URLENCODED,FORMDATA).");
+							}
+
+							check = index <= 0;
+							if (!check) {
+								body.lq("&");
+							}
+
+							body.lq(name);
+							body.lq("=");
+							check = AL.fM(version) || !version.Equals("1.0");
+							if (!check) {
+								body.lq(AL.fO(value));
+							}
+							else {
+								body.lq(AL.ff(value));
+							}
+						}
+					}
+				}
+			}
+			else {
+				check = !postData.StartsWith("file://");
+				if (!check) {
+					check = !AL.fM(contentType);
+					if (!check) {
+						contentType = GuessContentType(StringHelpers.V(postData, 7));
+					}
+
+					body.lq(postData);
+				}
+				else {
+					check = !AL.fM(contentType);
+					if (!check) {
+						check = !AL.tL(method, "POST");
+						if (!check) {
+							contentType = "application/x-www-form-urlencoded";
+						}
+						else {
+							contentType = "text/html";
+						}
+					}
+
+					check = !contentType.Equals("application/x-www-form-urlencoded");
+					if (!check) {
+						check = AL.fM(version) || !version.Equals("1.0");
+						if (!check) {
+							body.lq(AL.fO(postData));
+						}
+						else {
+							body.lq(AL.ff(postData));
+						}
+					}
+					else {
+						body.lq(postData);
+					}
+				}
+			}
+
+			check = body.T() <= 0;
+			if (!check) {
+				client.r(body.ToString());
+			}
+
+			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
+			if (!check) {
+				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
+				oauth.Pw(contentType);
+				check = body.T() <= 0;
+				if (!check) {
+					oauth.Pt(client.p());
+				}
+
+				request.A("Authorization", OAuthSigner.V(oauth, method, request.sz()));
+			}
+
+			request.xi(contentType);
+			string content = new HttpRequestRunner().H(client, method);
+			context.Ul("statuscode", client.x());
+			context.Ul("rss:guid", HttpOperationHelpers.x(content));
+			check = client.S().Equals("") || client.L().Equals("");
+			if (!check) {
+				context.Ul("ssl:issuer", client.S());
+				context.Ul("ssl:subject", client.L());
+			}
+
+			OrderedNameMap cookies = client.k();
+			OrderedNameMap headers = client.F();
+			HttpOperationHelpers.u(context, cookies);
+			HttpOperationHelpers.x(context, headers);
+			context.Ul("content", content);
+			context.Uw(method + " to " + context.nU("url"), content);
+		}
+		private static string GuessContentType(string path) {
+			string extension = AL.MP(AL.tN(AL.MM(path), ""));
+			string type;
+			bool check = !extension.Equals(".txt");
+			if (!check) {
+				type = "text/plain";
+			}
+			else {
+				check = !extension.Equals(".xml");
+				if (!check) {
+					type = "application/xml";
+				}
+				else {
+					check = !extension.Equals(".jpg") && !extension.Equals(".jpeg");
+					if (!check) {
+						type = "image/jpeg";
+					}
+					else {
+						check = !extension.Equals(".png");
+						if (!check) {
+							type = "image/png";
+						}
+						else {
+							check = !extension.Equals(".json");
+							if (!check) {
+								type = "application/json";
+							}
+							else {
+								type = "application/octet-stream";
+							}
+						}
+					}
+				}
+			}
+
+			return type;
+		}
+	}
+}

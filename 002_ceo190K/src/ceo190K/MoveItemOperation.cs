@@ -1,0 +1,203 @@
+using ceo190K;
+using System;
+using System.Linq;
+
+namespace ceo190K
+{
+   internal class MoveItemOperation : EwsOperationBase, IOperation
+   {
+      /// <summary>
+      /// Names that match this list, without regard to case, are sent as DistinguishedFolderId. Any
+      /// other name is first resolved to a folder id by display name.
+      /// </summary>
+      private const string DistinguishedFolders = "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs";
+
+      public string c()
+      {
+         string a = null;
+
+         return a;
+      }
+      /// <summary>
+      /// Moves one item, given by its id and change key, into a distinguished folder or a folder
+      /// found by display name, and writes the move result as a row.
+      /// </summary>
+      public void R(OperationContext mirorelBox)
+      {
+         O = mirorelBox;
+         XmlItemReader writer = new XmlItemReader(mirorelBox);
+         writer.o("ews");
+         OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
+
+         // set up variables
+         H();
+
+         if (AL.x())
+         {
+            AL.mz(mirorelBox, null);
+            m.xT("UsePlatformHTTPClient=true");
+         }
+         string platform = (O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform");
+         string folderName = AL.tN(O.nU("folderdisplayname"), null);
+         // folderdisplayname is lowered here without a null check, so the input has to be present.
+         string folderNameLower = folderName.ToLower();
+         bool folderDistinguished = DistinguishedFolders.Split(',').Contains(folderNameLower);
+         string itemID = O.nU("itemid");
+         string changeKey = O.nU("itemchangekey");
+
+         HttpExchange var_IN = new HttpExchange(m);
+         if (folderDistinguished)
+            {
+            // set up request based on distinguished folder name
+            folderName = folderNameLower;
+            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+<soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
+               xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
+               xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
+               xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">
+  <soap:Header>
+    <t:RequestServerVersion Version=""{0}"" />
+  </soap:Header>
+  <soap:Body>
+    <m:MoveItem>
+      <m:ToFolderId>
+        <t:{1} Id=""{2}"" />
+      </m:ToFolderId>
+      <m:ItemIds>
+        <t:ItemId Id=""{3}""
+                  ChangeKey=""{4}"" />
+      </m:ItemIds>
+    </m:MoveItem>
+  </soap:Body>
+</soap:Envelope>",new string[] { platform, "DistinguishedFolderId", folderName.ToLower(), itemID, changeKey}));
+         }
+         else
+         {
+            // get folder ID based on folder display name
+            folderName = GetFolderID(mirorelBox, platform);
+            // set up request based on folder ID
+            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+<soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
+               xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
+               xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
+               xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"">
+  <soap:Header>
+    <t:RequestServerVersion Version=""{0}"" />
+  </soap:Header>
+  <soap:Body>
+    <m:MoveItem>
+      <m:ToFolderId>
+        <t:{1} Id=""{2}"" />
+      </m:ToFolderId>
+      <m:ItemIds>
+        <t:ItemId Id=""{3}""
+                  ChangeKey=""{4}"" />
+      </m:ItemIds>
+    </m:MoveItem>
+  </soap:Body>
+</soap:Envelope>",new string[] { platform, "FolderId", folderName ?? "", itemID, changeKey}));
+         }
+
+         
+
+
+         string responseString = "";
+         try
+         {
+            responseString = new HttpRequestRunner().m(var_IN);
+
+            string requestString = var_IN.M();
+            if (requestString.ToLower().Contains("xml"))
+            {
+               writer.V(requestString);
+            }
+            else
+            {
+               throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+            }
+
+            // Reading ResponseClass together with ResponseCode lets a failed move come back as row
+            // data instead of an exception. ItemId and ChangeKey are read only from Message items.
+            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage@ResponseClass", "ResponseClass");
+            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/ResponseCode", "ResponseCode");
+            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/MessageText", "MessageText");
+            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@Id", "ItemId");
+            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
+
+            // 2007, 2010 and 2013
+            writer.P(fieldXPathsByXPath, "/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage",false);
+            writer.m(responseString);
+
+            writer.I();
+         }
+         catch (Exception e)
+         {
+            if ( !AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
+            {
+               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               writer.o("");
+               writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
+               writer.m(responseString);
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+            }
+            throw new WrappedOperationException(e);
+         }
+         finally 
+         {
+            var_IN.r();
+         }
+
+         // The box is finished only after a successful move; an error leaves through the catch
+         // block before this point.
+         O.qP();
+      }
+
+      /// <summary>
+      /// Finds a folder id by exact DisplayName match through a FindFolderOperation query run on a copy of the box
+      /// inputs. If several folders match, the last row with a display name wins.
+      /// </summary>
+      public string GetFolderID(OperationContext mirorelBox,string platform)
+      {
+         string FolderID = "";
+
+            OperationItem a = mirorelBox.qJ();
+            AL.OW(mirorelBox.qa(), a, false);
+               a.yh("foldername", a.nX("folderdisplayname"));
+         a.yh("select", "DisplayName,FolderId");
+         a.yh("fieldname#", "DisplayName");
+         a.yh("fieldname#", "FolderId");
+         a.yh("fieldotherxpath#", "/Folders/Folder/DisplayName");
+         a.yh("fieldotherxpath#", "/Folders/Folder/FolderId@Id");
+
+
+         a.yh("fielduri#", "folder:DisplayName");
+            a.yh("fielduri#", "folder:FolderId");
+
+            // The display name is XML-escaped before it is placed into the filter constant, so quotes
+            // or markup in the name stay part of the value.
+            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.nX("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+
+            OperationItem[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
+
+            for (int i = 0; i < processXRes.Length; i++)
+            {
+            if (!AL.fM(processXRes[i].nX("displayname")))
+            {
+               FolderID = processXRes[i].nX("folderid");
+
+            }
+         }
+
+         // An empty result means no folder matched, which is reported as 404.
+         if (AL.tS(FolderID, ""))
+         {
+            throw new OperationException("404", "The folder specified, does not exist.");
+         }
+       return FolderID;
+      }
+
+
+   }
+}

@@ -1,0 +1,13 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class ODataDeleteOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
+			this.H(context);
+			this.C.W(context.nU(""));
+		}
+		public string c() {
+			return "";
+		}
+	}
+}

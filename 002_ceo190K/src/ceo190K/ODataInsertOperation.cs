@@ -1,0 +1,13 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class ODataInsertOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
+			this.H(context);
+			this.C.D(context.nU(""));
+		}
+		public string c() {
+			return "";
+		}
+	}
+}

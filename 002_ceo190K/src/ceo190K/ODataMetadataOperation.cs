@@ -1,0 +1,16 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class ODataMetadataOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
+			this.H(context);
+			this.C.L(true);
+		}
+		public EdmModel m() {
+			return this.C != null ? this.C.gX() : null;
+		}
+		public string c() {
+			return "";
+		}
+	}
+}

@@ -1,0 +1,13 @@
+namespace ceo190K {
+	using EvdeFen.Sql;
+	internal class ODataServiceDocumentOperation : ODataOperationBase, IOperation {
+		public void R(OperationContext context) {
+			this.C = new ODataService(context);
+			this.H(context);
+			this.C.N();
+		}
+		public string c() {
+			return "";
+		}
+	}
+}

@@ -1,0 +1,42 @@
+namespace ceo190K {
+	internal class ODataTestConnectionOperation : ODataRequestBuilder, IOperation, IItemSink {
+		public void R(OperationContext context) {
+			this.L(context);
+			K(context);
+		}
+		public void K(OperationContext context) {
+			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
+			w.yh("allowresourceurl", allowResourceUrl.ToString());
+			w.yh("addHeadersToOutput", "true");
+			bool check = !ddl || !AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"));
+			if (!check) {
+				w.yq("header:name", "X-CSRF-Token");
+				w.yq("header:value", "Fetch");
+			}
+
+			context.ci((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
+			check = m;
+			if (!check) {
+				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);
+			}
+		}
+		public string c() {
+			TextBuilder info = new TextBuilder();
+			info.lq("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
+			info.lq("<input name='*'               desc='All inputs are available.' />");
+			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");
+			info.lq("</mirorel:info>");
+			return info.ToString();
+		}
+		public virtual void Ut(OperationItem response) {
+			bool check = response.ns("href") != 0 || m;
+			if (!check) {
+				throw ODataErrors.V("Test Connection", "The server did not return any tables.", new object[0]);
+			}
+
+			m = true;
+			ODataRequestBuilder.S(ddl, ddd, response);
+		}
+		protected internal bool m = false;
+	}
+}
