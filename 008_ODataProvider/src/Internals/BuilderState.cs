@@ -198,7 +198,7 @@ namespace ODataProvider
 		/// <summary>The read-only flag.</summary>
 		public bool Dx() { return this.cached.ReadOnly; }
 
-		// The readable names the script runtime's operations (jSt.cs, BusItemCaller) call.
+		// The readable names the script runtime's operations (ListItemOperations.cs, BusItemCaller) call.
 
 		/// <summary>Sets the value under the name; a name ending in # adds it as the next value under the name.</summary>
 		public void SetValue(string name, string value)

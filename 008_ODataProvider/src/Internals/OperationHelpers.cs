@@ -4,7 +4,7 @@ using System.Security;
 
 namespace ODataProvider
 {
-	// The helpers the script-run operations (jSt.cs, ConnectionSetup.cs, the table and column
+	// The helpers the script-run operations (ListItemOperations.cs, ConnectionSetup.cs, the table and column
 	// providers) call, under the names they call them by.
 	internal static partial class StringHelper
 	{

@@ -123,7 +123,7 @@ internal class TokenPair {
 }
 
 // The metadata cache and the reader entries of the REST metadata readers, moved out of
-// SQLInternalFile.cs, whose TablesFeedReader stays out of the build.
+// TablesFeedReader.cs.
    internal class MetadataCache
    {
       public StringDictionary<string, TableSchema> Entities = new StringDictionary<string, TableSchema>();
