@@ -5,7 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 
 namespace GoogleCalendarProvider {
-	/// <summary>What the zip writers of csharpjZip.cs (ZipWriter, ZipStreamWriter) offer their callers.</summary>
+	/// <summary>What the zip writers of ZipWriter.cs (ZipWriter, ZipStreamWriter) offer their callers.</summary>
 	internal interface IZipArchiveWriter {
 		void PutNextEntry(ZipEntry entry);
 		void CloseEntry();
