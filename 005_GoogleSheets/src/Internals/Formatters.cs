@@ -8,7 +8,7 @@ using System.Web;
 
 namespace GoogleSheets {
 	/// <summary>
-	/// The base of the formatter library (formatters.cs, the *Formatter classes): Evaluate takes the
+	/// The base of the formatter library (FormatterFunctions.cs, the *Formatter classes): Evaluate takes the
 	/// attribute value (null when the attribute is missing) and the formatter's parameters, and gives
 	/// the formatted text.
 	/// </summary>
