@@ -124,7 +124,7 @@ namespace FacebookConnector
     {
       try
       {
-        HttpResponse r = CurrentContext2.y();
+        HttpResponse r = CurrentWebRequest.GetResponse();
 
         if (r != null)
         {

@@ -88,7 +88,7 @@ namespace FacebookConnector
 
     public void WriteError(ExecutionContext context, DateException error)
     {
-      HttpResponse response = CurrentContext2.y();
+      HttpResponse response = CurrentWebRequest.GetResponse();
 
       if (response != null)
       {

@@ -123,7 +123,7 @@ namespace FacebookConnector
     {
       try
       {
-        HttpResponse response = CurrentContext2.y();
+        HttpResponse response = CurrentWebRequest.GetResponse();
 
         if (response != null)
         {

@@ -322,12 +322,12 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The web request being served (y gives its response). The providers run in a client program,
+	/// The web request being served (GetResponse gives its response). The providers run in a client program,
 	/// not in a web server, so there is none.
 	/// </summary>
-	internal static class CurrentContext2
+	internal static class CurrentWebRequest
 	{
-		public static HttpResponse y()
+		public static HttpResponse GetResponse()
 		{
 			return null;
 		}
