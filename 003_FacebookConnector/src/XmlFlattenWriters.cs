@@ -113,7 +113,7 @@ namespace FacebookConnector {
               hasZeroIndex = true;
               // The map key is the path with every "[0]" removed, and the value keeps the inner
               // indexes. For example "a[0]/b[0]" maps "a/b" to "a[0]/b".
-              System.String ad = StringHelper2.Dg(z, "[0]", "");
+              System.String ad = Strings.Dg(z, "[0]", "");
               if (z.EndsWith("[0]")) {
                 z = StringHelper.u(z, 0, z.Length - 3);
               }

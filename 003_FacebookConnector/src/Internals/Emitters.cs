@@ -22,12 +22,6 @@ namespace FacebookConnector
 		public static readonly T ajt = default(T);
 	}
 
-	/// <summary>The string helper under the name the key path writer gives it (Dg: every occurrence replaced).</summary>
-	internal static class StringHelper2
-	{
-		public static string Dg(string value, string find, string replacement) { return Strings.Dg(value, find, replacement); }
-	}
-
 	/// <summary>Takes the rows the XML-to-JSON writer builds: one context at a time (T) or a batch of rows (n).</summary>
 	internal interface NodeSink
 	{
