@@ -223,7 +223,7 @@ namespace FacebookConnector {
 			// Anything other than a SELECT is refused with a 400 before any metadata work.
 			bool skip = !(parser.GetSelect() == null);
 			if (!skip) {
-				throw ErrorFactory2.H(400, MessageFormatter.H("Only SELECT queries can be executed on metadata tables.", new Object[0]));
+				throw MetadataErrorFactory.Create(400, MessageFormatter.H("Only SELECT queries can be executed on metadata tables.", new Object[0]));
 			}
 			SqlQueryStatement sqlQueryStatement = parser.GetSelect();
 			SqlTable table = sqlQueryStatement.GetTable();
@@ -1962,7 +1962,7 @@ namespace FacebookConnector {
 				if (SqlHelper.k(expressions[j])) {
 					var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
 					if (queryParameter == null) {
-						throw ErrorFactory2.H(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
+						throw MetadataErrorFactory.Create(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
 						{
 							((SqlValueExpression)expressions[j]).GetParameterName()
 						}));
@@ -2017,7 +2017,7 @@ namespace FacebookConnector {
 				var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)sqlExpression).GetParameterName());
 				if (queryParameter == null)
 				{
-					throw ErrorFactory2.H(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
+					throw MetadataErrorFactory.Create(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
 					{
 						((SqlValueExpression)sqlExpression).GetParameterName()
 					}));

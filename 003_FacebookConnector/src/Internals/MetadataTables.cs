@@ -293,10 +293,10 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The errors of the metadata tables: H gives the provider error of an HTTP-like status.</summary>
-	internal static class ErrorFactory2
+	/// <summary>The errors of the metadata tables: Create gives the provider error of an HTTP-like status.</summary>
+	internal static class MetadataErrorFactory
 	{
-		public static FilterException H(int status, string message)
+		public static FilterException Create(int status, string message)
 		{
 			return new FilterException(status.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
 		}
