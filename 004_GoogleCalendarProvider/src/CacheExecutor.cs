@@ -7,7 +7,6 @@ using System.Data.CData;
 using EvdeFen.Sql;
 using ConnectionHandle = GoogleCalendarProvider.NativeConnection2;
 using DataRecord = GoogleCalendarProvider.HttpHeaderSet;
-using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 using StringUtil = GoogleCalendarProvider.ConnectionStringUtil;
 
 

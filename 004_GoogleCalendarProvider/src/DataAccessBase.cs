@@ -267,7 +267,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < parts.Length; i++) { this.ignoredTypes.Add(parts[i]); }
           }
           catch (Exception e) {
-           throw MessageFormatter2.CreateError("InvalidConnectionProperty", "Incorrect value for the connection property Ignore Types. It must be a comma-separated string of types. The following value was provided: [{0}].", e, ignore);
+           throw MessageFormatter.CreateError("InvalidConnectionProperty", "Incorrect value for the connection property Ignore Types. It must be a comma-separated string of types. The following value was provided: [{0}].", e, ignore);
           }
         }
       }
@@ -534,7 +534,7 @@ namespace GoogleCalendarProvider
         } 
         else {
           // Any value of the results-include option other than empty or "FullSchema" is rejected.
-          throw new KeywordException("", MessageFormatter2.Format("Keyword not supported: '{0}'", resultsInclude));
+          throw new KeywordException("", MessageFormatter.Format("Keyword not supported: '{0}'", resultsInclude));
         }
 
         if (resultQuery.GetSelect() != null) {

@@ -1,5 +1,4 @@
 using System;
-using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 using System.Collections.Generic;
 using System.Data;
 using EvdeFen.Sql;
@@ -130,7 +129,7 @@ namespace GoogleCalendarProvider {
 
           // Char, Empty and any other unlisted type code throw rather than map.
           case TypeCode.Empty: default: {
-            throw new SystemException(MessageFormatter2.D("Invalid data type"));
+            throw new SystemException(MessageFormatter.D("Invalid data type"));
           }
         }
       }
@@ -757,7 +756,7 @@ namespace GoogleCalendarProvider {
                   string ak = "Unable to bind the parameter: {0}.";
                   aa = new object[1];
                   aa[0] = q.GetParameterName();
-                  throw new KeywordException(ag, MessageFormatter2.D(ak, aa));
+                  throw new KeywordException(ag, MessageFormatter.D(ak, aa));
                 }
 
                 // The value is bound with the parameter's declared type and its original value,
@@ -783,7 +782,7 @@ namespace GoogleCalendarProvider {
                   string ag = "Unable to bind the parameter: {0}.";
                   aa = new object[1];
                   aa[0] = q.GetParameterName();
-                  throw new KeywordException(af, MessageFormatter2.D(ag, aa));
+                  throw new KeywordException(af, MessageFormatter.D(ag, aa));
                 }
 
                 q.UpdateValue(new SqlValue(s.GetDataType(), s.GetOriginalValue(), k));
@@ -975,7 +974,7 @@ namespace GoogleCalendarProvider {
       try {
         return int.Parse(b);
       } catch (Exception h) {
-        throw new KeywordException("mirorel:parseint", MessageFormatter2.D("The value {0} is not a valid integer.", b), h);
+        throw new KeywordException("mirorel:parseint", MessageFormatter.D("The value {0} is not a valid integer.", b), h);
       }
     }
 
@@ -1153,7 +1152,7 @@ namespace GoogleCalendarProvider {
       // A null or empty column list is reported as a missing table, not as an empty result.
       bool y = m != null && m.Length != 0;
       if (!y) {
-        throw MessageFormatter2.T("ListColumns", "A table could not be found that matches {0}.", new object[] {l});
+        throw MessageFormatter.T("ListColumns", "A table could not be found that matches {0}.", new object[] {l});
       }
 
       s = m;
@@ -1212,7 +1211,7 @@ namespace GoogleCalendarProvider {
         string ap = "A table could not be found that matches {0}.";
         ag = new object[1];
         ag[0] = l;
-        throw MessageFormatter2.T(ao, ap, ag);
+        throw MessageFormatter.T(ao, ap, ag);
       }
 
       // If the name is in both the table list and the view list, it throws as ambiguous.
@@ -1222,7 +1221,7 @@ namespace GoogleCalendarProvider {
         string av = "Only one table was requested, yet information for multiple tables was returned when searching for {0}";
         ag = new object[1];
         ag[0] = l;
-        throw MessageFormatter2.T(@as, av, ag);
+        throw MessageFormatter.T(@as, av, ag);
       }
 
       af = !s.ContainsName(l);
@@ -1249,7 +1248,7 @@ namespace GoogleCalendarProvider {
         s[0] = b;
         s[1] = h.GetTableNameAt(0);
         s[2] = l;
-        throw MessageFormatter2.T("SQLParser", "Unrecognized column [{0}] in query for table [{1}].", s);
+        throw MessageFormatter.T("SQLParser", "Unrecognized column [{0}] in query for table [{1}].", s);
       }
 
       m = k;

@@ -2,7 +2,6 @@ using System;
 using System.Threading;
 using ConnectionHandle = GoogleCalendarProvider.NativeConnection2;
 using DataRecord = GoogleCalendarProvider.HttpHeaderSet;
-using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 using Reconnector = GoogleCalendarProvider.RetryingDataAccess;
 using StringUtil = GoogleCalendarProvider.ConnectionStringUtil;
 

@@ -4,7 +4,6 @@ namespace GoogleCalendarProvider {
     using System.Data.Common;
     using System.Data.OleDb;
     using EvdeFen.Sql;
-    using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 
     /// <summary>
     /// Base for the cache writers: subclasses supply the statement and command, WriteRows does the

@@ -70,11 +70,11 @@ namespace GoogleCalendarProvider {
 
 		public override int GetOrdinal(string name) {
 			for (int i = 0; i < metadata.Length; i++) if (string.Equals(GetName(i), name, StringComparison.OrdinalIgnoreCase)) return i;
-			throw new IndexOutOfRangeException(MessageFormatter2.Format("The column {0} is not in the result.", name));
+			throw new IndexOutOfRangeException(MessageFormatter.Format("The column {0} is not in the result.", name));
 		}
 
 		private ColumnInfo Column(int ordinal) {
-			if (ordinal < 0 || ordinal >= metadata.Length) throw new IndexOutOfRangeException(MessageFormatter2.Format("Invalid column index [{0}].", ordinal));
+			if (ordinal < 0 || ordinal >= metadata.Length) throw new IndexOutOfRangeException(MessageFormatter.Format("Invalid column index [{0}].", ordinal));
 			return metadata[ordinal];
 		}
 

@@ -119,7 +119,7 @@ namespace GoogleCalendarProvider {
 				foreach (SpParameterInfo p in connection.GetProcedureParameters(null, null, r0 ?? Restriction(restrictions, 2)))
 					table.Rows.Add(p.GetParameterName(), typeof(string), p.GetParamType() == 2 ? "INOUT" : p.GetParamType() == 4 || p.GetParamType() == 5 ? "OUT" : "IN");
 			} else {
-				throw ExceptionMapper.Create(500, MessageFormatter2.Format("The schema collection {0} is not supported.", collection));
+				throw ExceptionMapper.Create(500, MessageFormatter.Format("The schema collection {0} is not supported.", collection));
 			}
 			return table;
 		}

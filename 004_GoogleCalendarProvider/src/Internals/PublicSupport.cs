@@ -28,7 +28,7 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>Formats the provider's messages with the invariant culture.</summary>
-	internal static class MessageFormatter2 {
+	internal static class MessageFormatter {
 		public static string Format(string format, params object[] args) {
 			return args == null || args.Length == 0 ? format : string.Format(CultureInfo.InvariantCulture, format, args);
 		}

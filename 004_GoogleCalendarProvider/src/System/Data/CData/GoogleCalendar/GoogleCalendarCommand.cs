@@ -304,7 +304,7 @@ namespace System.Data.CData.GoogleCalendar {
       }
       catch(Exception ex)
       {
-        throw ExceptionMapper.Create(500, MessageFormatter2.Format("Could not execute the specified command: {0}", ex.Message), ex);
+        throw ExceptionMapper.Create(500, MessageFormatter.Format("Could not execute the specified command: {0}", ex.Message), ex);
       }
     }
 
@@ -322,7 +322,7 @@ namespace System.Data.CData.GoogleCalendar {
       }
       catch (Exception ex)
       {
-        throw ExceptionMapper.Create(500, MessageFormatter2.Format("Could not execute the specified command: {0}", ex.Message), ex);
+        throw ExceptionMapper.Create(500, MessageFormatter.Format("Could not execute the specified command: {0}", ex.Message), ex);
       }
       finally
       {
@@ -344,7 +344,7 @@ namespace System.Data.CData.GoogleCalendar {
       {
         if (_pendingAsyncRequest)
         {
-            throw ExceptionMapper.Create(500, MessageFormatter2.Format("The command execution cannot proceed due to a pending asynchronous operation already in progress.", ""));
+            throw ExceptionMapper.Create(500, MessageFormatter.Format("The command execution cannot proceed due to a pending asynchronous operation already in progress.", ""));
         }
         _pendingAsyncRequest = true;
       }
@@ -400,7 +400,7 @@ namespace System.Data.CData.GoogleCalendar {
       {
         if (_pendingAsyncRequest)
         {
-            throw ExceptionMapper.Create(500, MessageFormatter2.Format("The command execution cannot proceed due to a pending asynchronous operation already in progress.", ""));
+            throw ExceptionMapper.Create(500, MessageFormatter.Format("The command execution cannot proceed due to a pending asynchronous operation already in progress.", ""));
         }
         _pendingAsyncRequest = true;
       }
@@ -533,7 +533,7 @@ namespace System.Data.CData.GoogleCalendar {
 
       if (String.IsNullOrEmpty(text))
       {
-        throw ExceptionMapper.Create(500, MessageFormatter2.Format("{0} property has not been initialized", "CommandText"));
+        throw ExceptionMapper.Create(500, MessageFormatter.Format("{0} property has not been initialized", "CommandText"));
       }
 
       try

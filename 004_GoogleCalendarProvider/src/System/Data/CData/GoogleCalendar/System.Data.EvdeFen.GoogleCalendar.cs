@@ -143,7 +143,7 @@ namespace System.Data.CData.GoogleCalendar {
     public override void Commit()
     {
       if (!open) {
-        throw new InvalidOperationException(GoogleCalendarProvider.MessageFormatter2.Format("Transaction has already been committed or is not pending", new object[0]));
+        throw new InvalidOperationException(GoogleCalendarProvider.MessageFormatter.Format("Transaction has already been committed or is not pending", new object[0]));
       }
       // A null connection still lets Commit and Rollback mark the transaction finished.
       if (connection != null) {
@@ -156,7 +156,7 @@ namespace System.Data.CData.GoogleCalendar {
     public override void Rollback()
     {
       if (!open) {
-        throw new InvalidOperationException(GoogleCalendarProvider.MessageFormatter2.Format("Transaction has already been committed or is not pending", new object[0]));
+        throw new InvalidOperationException(GoogleCalendarProvider.MessageFormatter.Format("Transaction has already been committed or is not pending", new object[0]));
       }
       if (connection != null) {
         connection.RollbackTransaction();
