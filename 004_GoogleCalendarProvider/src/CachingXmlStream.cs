@@ -93,8 +93,8 @@ namespace GoogleCalendarProvider {
 					int at = key.IndexOf('@');
 					if (at > 0)
 					{
-						suffix = StringHelper2.N(key, at);
-						key = StringHelper2.S(key, 0, at);
+						suffix = StringHelper2.Substring(key, at);
+						key = StringHelper2.Substring(key, 0, at);
 					}
 
 					// A key ending in "]" means some requested value is addressed by an array
@@ -116,7 +116,7 @@ namespace GoogleCalendarProvider {
 							string plainKey = ConnectionStringUtil.xs(key, "[0]", "");
 							if (key.EndsWith("[0]"))
 							{
-								key = StringHelper2.S(key, 0, key.Length - 3);
+								key = StringHelper2.Substring(key, 0, key.Length - 3);
 							}
 							base.H.x(plainKey + suffix, key + suffix);
 						}
@@ -446,7 +446,7 @@ namespace GoogleCalendarProvider {
 							if (keyTracker.J() || !keyTracker.x(base.O))
 							{
 								keyTracker.J(base.O);
-								keyTracker.Rq(StringHelper2.N(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
+								keyTracker.Rq(StringHelper2.Substring(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
 								if (attributeNames.c() > 0)
 								{
 									for (int index = 0; index < attributeNames.c(); index++)
@@ -469,7 +469,7 @@ namespace GoogleCalendarProvider {
 								if (keyTracker.J() || !keyTracker.x(parentPath))
 								{
 									keyTracker.J(parentPath);
-									keyTracker.Rq(StringHelper2.N(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
+									keyTracker.Rq(StringHelper2.Substring(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
 									if (attributeNames.c() > 0)
 									{
 										for (int index = 0; index < attributeNames.c(); index++)
@@ -489,7 +489,7 @@ namespace GoogleCalendarProvider {
 									if (keyTracker.J() || !keyTracker.x(indexedPath))
 									{
 										keyTracker.J(indexedPath);
-										keyTracker.Rq(StringHelper2.N(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
+										keyTracker.Rq(StringHelper2.Substring(base.O, base.O.LastIndexOf('/') + 1), keyTracker.x() - 1);
 										if (attributeNames.c() > 0)
 										{
 											for (int index = 0; index < attributeNames.c(); index++)

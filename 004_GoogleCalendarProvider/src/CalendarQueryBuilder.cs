@@ -61,7 +61,7 @@ namespace GoogleCalendarProvider {
 					} else {
 						value = current.EvaluateValue().GetValueAsString("");
 					}
-					columnInfo = this.columnMap.ContainsName(text.Contains("#") ? StringHelper2.S(text, 0, text.Length - 2) : text);
+					columnInfo = this.columnMap.ContainsName(text.Contains("#") ? StringHelper2.Substring(text, 0, text.Length - 2) : text);
 				}
 				catch (Exception ex)
                 {
@@ -82,7 +82,7 @@ namespace GoogleCalendarProvider {
 							value = value.ToLower();
 						}
 					}
-					bool flag6 = this.statementType == EvdeFen.Sql.StatementType.INSERT && StringHelper2.f(text, "sendNotification");
+					bool flag6 = this.statementType == EvdeFen.Sql.StatementType.INSERT && StringHelper2.EqualsIgnoreCase(text, "sendNotification");
 					if (flag6) {
 						this.parameters.Add(new QueryParam(columnInfo.GetExtraInfo("other:internalncolumname"), ConnectionStringUtil.mJ("" + ConnectionStringUtil.WF(value, false))));
 					} else {

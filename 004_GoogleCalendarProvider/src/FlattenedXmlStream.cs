@@ -108,7 +108,7 @@ namespace GoogleCalendarProvider {
 						if (w.J() > 0 && Y.J() == anp.w().Length)
 						{
 							// A namespace prefix is stripped, so "gd:when" is stored as "when".
-							CurrentNode.x(Y.ToString(), qualifiedName.IndexOf(':') > 0 ? StringHelper2.N(qualifiedName, qualifiedName.IndexOf(':') + 1) : qualifiedName);
+							CurrentNode.x(Y.ToString(), qualifiedName.IndexOf(':') > 0 ? StringHelper2.Substring(qualifiedName, qualifiedName.IndexOf(':') + 1) : qualifiedName);
 						}
 
 						CurrentNode.p(Y.ToString(), w.ToString());

@@ -296,7 +296,7 @@ namespace GoogleCalendarProvider
 				{
 					// If the row path is this value's parent plus bA.aid, the value belongs to
 					// that row and it is counted the same way.
-					id2 = StringHelper2.S(value, 0, value.LastIndexOf("/")) + "/" + bA.aid;
+					id2 = StringHelper2.Substring(value, 0, value.LastIndexOf("/")) + "/" + bA.aid;
 
 					if (aio.w().Equals(id2))
 					{

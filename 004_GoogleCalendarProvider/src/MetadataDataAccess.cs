@@ -402,7 +402,7 @@ namespace GoogleCalendarProvider
                         // The RTK and OAuth client credentials are skipped, so their Value column
                         // is left as the descriptor table supplies it and the connection's actual
                         // value is never copied in.
-                        if (StringHelper2.f(name, "RTK") || StringHelper2.f(name, "OAuthClientId") || StringHelper2.f(name, "OAuthClientSecret"))
+                        if (StringHelper2.EqualsIgnoreCase(name, "RTK") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientSecret"))
                         {
                             continue;
                         }
@@ -2090,13 +2090,13 @@ namespace GoogleCalendarProvider
                     }
 
                     bool matched = false;
-                    if (StringHelper2.f(comparison, "LIKE"))
+                    if (StringHelper2.EqualsIgnoreCase(comparison, "LIKE"))
                     {
                         matched = LikeMatcher.IsMatch(cell, ConnectionStringUtil.mE(value));
                     }
                     else if (comparison.Equals("="))
                     {
-                        matched = StringHelper2.f(cell, value);
+                        matched = StringHelper2.EqualsIgnoreCase(cell, value);
                     }
 
                     if (matched)
@@ -2586,7 +2586,7 @@ namespace GoogleCalendarProvider
                 while (enumerator.MoveNext())
                 {
                     EvdeFen.Sql.SqlColumn column = enumerator.Current;
-                    if (StringHelper2.f(columnName, column.GetAlias()) || StringHelper2.f(columnName, column.GetColumnName()))
+                    if (StringHelper2.EqualsIgnoreCase(columnName, column.GetAlias()) || StringHelper2.EqualsIgnoreCase(columnName, column.GetColumnName()))
                     {
                         name = column.GetColumnName();
                         alias = column.GetAlias();
@@ -2603,7 +2603,7 @@ namespace GoogleCalendarProvider
             }
 
             string value = EvaluateCriteria(statement, name, parameters, matchPattern);
-            if (value != null || StringHelper2.f(name, alias))
+            if (value != null || StringHelper2.EqualsIgnoreCase(name, alias))
             {
                 return value;
             }

@@ -92,7 +92,7 @@ namespace GoogleCalendarProvider {
 			flag = !ConnectionStringUtil.md(settings.bb("authmode"));
 			if (flag) {
 				string text = settings.bb("authmode");
-				bool flag2 = StringHelper2.f(text, "APP");
+				bool flag2 = StringHelper2.EqualsIgnoreCase(text, "APP");
 				if (flag2) {
 					settings.st("access_type", "OFFLINE");
 				}

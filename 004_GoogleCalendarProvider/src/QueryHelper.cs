@@ -523,7 +523,7 @@ namespace GoogleCalendarProvider {
           // name or value throws.
           ag = !q.StartsWith("intconfig");
           if (!ag) {
-            string s = StringHelper2.N(q, "IntConfig".Length);
+            string s = StringHelper2.Substring(q, "IntConfig".Length);
             string y = h.GetConnectionProperty(q);
             ag = ConnectionStringUtil.md(s) || ConnectionStringUtil.md(y);
             if (!ag) {
@@ -596,12 +596,12 @@ namespace GoogleCalendarProvider {
         string m = k[l].Trim();
         bool q = m.IndexOf('=') <= -1;
         if (!q) {
-          string s = StringHelper2.S(m, 0, m.IndexOf('='));
+          string s = StringHelper2.Substring(m, 0, m.IndexOf('='));
           string y = "";
           // A cookie ending in '=' gets an empty value. A part without '=' is skipped.
           q = m.IndexOf('=') >= m.Length - 1;
           if (!q) {
-            y = StringHelper2.N(m, m.IndexOf('=') + 1);
+            y = StringHelper2.Substring(m, m.IndexOf('=') + 1);
           }
 
           SetCookie(h, s, y, l);
@@ -1378,7 +1378,7 @@ namespace GoogleCalendarProvider {
           if (!ba) {
             int bd = q.ToLower().IndexOf(ax);
             string bh = m ? ConnectionStringUtil.mr(@as.Y) : @as.Y;
-            q = StringHelper2.S(q, 0, bd) + bh + StringHelper2.N(q, bd + ax.Length);
+            q = StringHelper2.Substring(q, 0, bd) + bh + StringHelper2.Substring(q, bd + ax.Length);
           } else {
             // Parameters not used by this template are collected so they can still be sent, for
             // example in a query string.
@@ -1457,7 +1457,7 @@ namespace GoogleCalendarProvider {
             q = b.IndexOf(k, m);
             y = q <= -1;
             if (!y) {
-              l.Add(StringHelper2.S(b, m + h.Length, q));
+              l.Add(StringHelper2.Substring(b, m + h.Length, q));
             }
           }
         }

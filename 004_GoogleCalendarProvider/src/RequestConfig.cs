@@ -1058,7 +1058,7 @@ namespace GoogleCalendarProvider
 				{
                 if (connection.E(i).Equals("Persistent-Auth"))
                 {
-                    postNegotiate_orig_val = StringHelper2.f(connection.k(i), "true");
+                    postNegotiate_orig_val = StringHelper2.EqualsIgnoreCase(connection.k(i), "true");
                 }
             }
             connection.G();
@@ -1179,7 +1179,7 @@ namespace GoogleCalendarProvider
                 String[] entries;
                 if (fingerprints.IndexOf(";") > -1)
                 {
-                    entries = StringHelper2.w(fingerprints, ";");
+                    entries = StringHelper2.Split(fingerprints, ";");
                 }
                 else
                 {
@@ -1191,7 +1191,7 @@ namespace GoogleCalendarProvider
                     {
                         validator.P();
                         validator.v(serverCerts.yO(i));
-                        if (StringHelper2.f(entry, validator.F()) || StringHelper2.f(entry, validator.E()))
+                        if (StringHelper2.EqualsIgnoreCase(entry, validator.F()) || StringHelper2.EqualsIgnoreCase(entry, validator.E()))
                         {
                             LogCertificateResult(logFile, sslCert, serverCert, true);
                             return true;

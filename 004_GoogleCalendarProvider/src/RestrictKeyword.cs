@@ -46,19 +46,19 @@ namespace GoogleCalendarProvider
                 {
                     userExpression = new ValueExpression(value, node);
                 }
-                else if (StringHelper2.f(name, "role"))
+                else if (StringHelper2.EqualsIgnoreCase(name, "role"))
                 {
                     roleExpression = new ValueExpression(value, node);
                 }
-                else if (StringHelper2.f(name, "authtoken"))
+                else if (StringHelper2.EqualsIgnoreCase(name, "authtoken"))
                 {
                     authTokenExpression = new ValueExpression(value, node);
                 }
-                else if (StringHelper2.f(name, "visibility"))
+                else if (StringHelper2.EqualsIgnoreCase(name, "visibility"))
                 {
-                    LocalOnly = !StringHelper2.f(value, "local");
+                    LocalOnly = !StringHelper2.EqualsIgnoreCase(value, "local");
                 }
-                else if (StringHelper2.f(name, "authscheme"))
+                else if (StringHelper2.EqualsIgnoreCase(name, "authscheme"))
                 {
                     authSchemeExpression = new ValueExpression(value, node);
                 }
@@ -188,7 +188,7 @@ namespace GoogleCalendarProvider
                 string rootPath = StringHelper.en(context.cff.N);
                 if (resourcePath.IndexOf(rootPath) != -1 && rootPath.Length < resourcePath.Length)
                 {
-                    resourcePath = StringHelper2.N(resourcePath, rootPath.Length);
+                    resourcePath = StringHelper2.Substring(resourcePath, rootPath.Length);
                 }
                 HttpHeaderSet[] results;
                 HttpHeaderSet result;
@@ -219,7 +219,7 @@ namespace GoogleCalendarProvider
                         success = result.bb(AuthFields.i);
                         message = result.bb(AuthFields.W);
                         detail = result.bb(AuthFields.A);
-                        if (success != null && StringHelper2.f(success, "true"))
+                        if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                         {
                             authorized = true;
                         }
@@ -237,7 +237,7 @@ namespace GoogleCalendarProvider
                         string authorization = headers.K("Authorization");
                         if (authorization != null && authorization.Length > 0)
                         {
-                            string[] parts = StringHelper2.w(authorization, " ");
+                            string[] parts = StringHelper2.Split(authorization, " ");
                             if (parts.Length > 1)
                             {
                                 scheme = parts[0];
@@ -248,8 +248,8 @@ namespace GoogleCalendarProvider
                                     int colon = userName.IndexOf(':');
                                     if (colon >= 0)
                                     {
-                                        password = StringHelper2.N(userName, colon + 1);
-                                        userName = StringHelper2.S(userName, 0, colon);
+                                        password = StringHelper2.Substring(userName, colon + 1);
+                                        userName = StringHelper2.Substring(userName, 0, colon);
                                     }
                                 }
                             }
@@ -271,7 +271,7 @@ namespace GoogleCalendarProvider
                             success = result.bb(AuthFields.i);
                             message = result.bb(AuthFields.W);
                             detail = result.bb(AuthFields.A);
-                            if (success != null && StringHelper2.f(success, "true"))
+                            if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                             {
                                 if (request != null)
                                 {
@@ -309,7 +309,7 @@ namespace GoogleCalendarProvider
                             success = result.bb(AuthFields.i);
                             message = result.bb(AuthFields.W);
                             detail = result.bb(AuthFields.A);
-                            if (success != null && StringHelper2.f(success, "true"))
+                            if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                             {
                                 authorized = true;
                             }
@@ -389,15 +389,15 @@ namespace GoogleCalendarProvider
             string user = null;
             string path = request.w().N();
             string root = request.w().F();
-            string relative = StringHelper2.N(path, root.Length);
+            string relative = StringHelper2.Substring(path, root.Length);
             if (relative.Length > 1)
             {
-                string[] segments = StringHelper2.w(relative, "/");
+                string[] segments = StringHelper2.Split(relative, "/");
                 foreach (string segment in segments)
                 {
                     if (segment.StartsWith("@") && segment.Length > 1)
                     {
-                        user = StringHelper2.N(segment, 1);
+                        user = StringHelper2.Substring(segment, 1);
                         break;
                     }
                 }

@@ -846,7 +846,7 @@ namespace GoogleCalendarProvider
 			case 1:
 			{
 				string key3 = (refColumnName != null) ? this.GetFieldValue(t, refColumnName) : this.GetKeyName(t);
-				return key3 != null && StringHelper2.f(key3, matchVal);
+				return key3 != null && StringHelper2.EqualsIgnoreCase(key3, matchVal);
 			}
 			case 2:
 			{
@@ -871,7 +871,7 @@ namespace GoogleCalendarProvider
 			case 6:
 			{
 				string key6 = (refColumnName != null) ? this.GetFieldValue(t, refColumnName) : this.GetKeyName(t);
-				return key6 == null || !StringHelper2.f(key6, matchVal);
+				return key6 == null || !StringHelper2.EqualsIgnoreCase(key6, matchVal);
 			}
 			default:
 				return false;
@@ -1084,20 +1084,20 @@ namespace GoogleCalendarProvider
 		{
 			try
 			{
-				bool flag = !ConnectionStringUtil.md(refColumnName) && !StringHelper2.f(refColumnName, columnName);
+				bool flag = !ConnectionStringUtil.md(refColumnName) && !StringHelper2.EqualsIgnoreCase(refColumnName, columnName);
 				for (int i = 0; i < this.Count(); i++)
 				{
 					ColumnInfo columnInfo = this.GetAt(i);
-					if (ConnectionStringUtil.md(tableRefName) || StringHelper2.f(tableRefName, columnInfo.GetTableAlias()))
+					if (ConnectionStringUtil.md(tableRefName) || StringHelper2.EqualsIgnoreCase(tableRefName, columnInfo.GetTableAlias()))
 					{
 						if (flag)
 						{
-							if (StringHelper2.f(refColumnName, columnInfo.GetColumnAlias()))
+							if (StringHelper2.EqualsIgnoreCase(refColumnName, columnInfo.GetColumnAlias()))
 							{
 								return i;
 							}
 						}
-						else if (columnName != null && StringHelper2.f(columnName, columnInfo.GetColumnName()))
+						else if (columnName != null && StringHelper2.EqualsIgnoreCase(columnName, columnInfo.GetColumnName()))
 						{
 							return i;
 						}

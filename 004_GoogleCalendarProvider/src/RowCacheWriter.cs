@@ -137,7 +137,7 @@ namespace GoogleCalendarProvider {
                                     // With option bit 2 the text is cut to the column size;
                                     // otherwise it is kept and may raise below.
                                     if (options.e(2)) {
-                                        value = StringHelper2.S(text, 0, target.GetColumnSize());
+                                        value = StringHelper2.Substring(text, 0, target.GetColumnSize());
                                         truncated = true;
                                     } else
                                         truncated = false;

@@ -64,8 +64,8 @@ namespace GoogleCalendarProvider
 			string written = node == null ? null : node.S();
 			if (written != null)
 			{
-				foreach (string n in names) if (StringHelper2.f(n, written)) return n;
-				foreach (string n in aliases) if (StringHelper2.f(n, written)) return n;
+				foreach (string n in names) if (StringHelper2.EqualsIgnoreCase(n, written)) return n;
+				foreach (string n in aliases) if (StringHelper2.EqualsIgnoreCase(n, written)) return n;
 			}
 			return names[0];
 		}
