@@ -218,7 +218,7 @@ namespace GoogleCalendarProvider
 
 			if (awf.GetCache() != null)
 			{
-				E.RC(MessageFormatter.H("Cache: {0} rows inserted or updated.", rowsInsertedOrUpdated), 1);
+				E.RC(MessageFormatter.Format("Cache: {0} rows inserted or updated.", rowsInsertedOrUpdated), 1);
 			}
 			else
 			{

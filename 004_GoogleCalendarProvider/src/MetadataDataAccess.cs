@@ -190,7 +190,7 @@ namespace GoogleCalendarProvider
             }
             else
             {
-                throw new KeywordException("", MessageFormatter.D("The table [{0}] does not exist.", new object[] { table }));
+                throw new KeywordException("", MessageFormatter.Format("The table [{0}] does not exist.", new object[] { table }));
             }
 
             return columns.ToArray();
@@ -205,7 +205,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
             if (parser.GetSelect() == null)
             {
-                throw MetadataErrors.Create(400, MessageFormatter.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
@@ -2001,7 +2001,7 @@ namespace GoogleCalendarProvider
                     string extraInfoKey = tokenizer.NextToken().Value;
                     if (!tokenizer.EOF())
                     {
-                        throw new KeywordException("ParseReference", MessageFormatter.D("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
+                        throw new KeywordException("ParseReference", MessageFormatter.Format("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
                     }
 
                     if (!(ConnectionStringUtil.md(columnName) || ConnectionStringUtil.md(extraInfoKey)))
@@ -2545,7 +2545,7 @@ namespace GoogleCalendarProvider
                     EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw MetadataErrors.Create(400, MessageFormatter.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
                     }
 
                     values[i] = parameter.GetValueAsString();
@@ -2626,7 +2626,7 @@ namespace GoogleCalendarProvider
                 EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName());
                 if (parameter == null)
                 {
-                    throw MetadataErrors.Create(400, MessageFormatter.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
                 }
 
                 return parameter.GetValueAsString();

@@ -129,7 +129,7 @@ namespace GoogleCalendarProvider {
 
           // Char, Empty and any other unlisted type code throw rather than map.
           case TypeCode.Empty: default: {
-            throw new SystemException(MessageFormatter.D("Invalid data type"));
+            throw new SystemException(MessageFormatter.Format("Invalid data type"));
           }
         }
       }
@@ -756,7 +756,7 @@ namespace GoogleCalendarProvider {
                   string ak = "Unable to bind the parameter: {0}.";
                   aa = new object[1];
                   aa[0] = q.GetParameterName();
-                  throw new KeywordException(ag, MessageFormatter.D(ak, aa));
+                  throw new KeywordException(ag, MessageFormatter.Format(ak, aa));
                 }
 
                 // The value is bound with the parameter's declared type and its original value,
@@ -782,7 +782,7 @@ namespace GoogleCalendarProvider {
                   string ag = "Unable to bind the parameter: {0}.";
                   aa = new object[1];
                   aa[0] = q.GetParameterName();
-                  throw new KeywordException(af, MessageFormatter.D(ag, aa));
+                  throw new KeywordException(af, MessageFormatter.Format(ag, aa));
                 }
 
                 q.UpdateValue(new SqlValue(s.GetDataType(), s.GetOriginalValue(), k));
@@ -818,14 +818,14 @@ namespace GoogleCalendarProvider {
       q[0] = k;
       // The elapsed time is the current StopwatchClock reading minus the start value l, in ms.
       q[1] = StopwatchClock.B() - l;
-      y.Eh(MessageFormatter.H(z, q));
+      y.Eh(MessageFormatter.Format(z, q));
       bool s = h == null;
       if (!s) {
         TextBuffer aa = m.Eh(" ");
         string ac = "NextPage: [{0}].";
         q = new object[1];
         q[0] = h;
-        aa.Eh(MessageFormatter.H(ac, q));
+        aa.Eh(MessageFormatter.Format(ac, q));
       }
 
       b.RC(m.ToString(), 2);
@@ -838,10 +838,10 @@ namespace GoogleCalendarProvider {
       bool s;
       object[] y = new object[1];
       y[0] = h.GetOriginal();
-      aa.Eh(MessageFormatter.H(ac, y));
+      aa.Eh(MessageFormatter.Format(ac, y));
       bool z = !ExecutionModes.v(k);
       if (!z) {
-        q.Eh(" ").Eh(MessageFormatter.H("Mode: [Schema Only]."));
+        q.Eh(" ").Eh(MessageFormatter.Format("Mode: [Schema Only]."));
       }
 
       s = !(h.GetSelect() == null);
@@ -854,13 +854,13 @@ namespace GoogleCalendarProvider {
         y = new object[2];
         y[0] = l;
         y[1] = StopwatchClock.B() - m;
-        ag.Eh(MessageFormatter.H(ak, y));
+        ag.Eh(MessageFormatter.Format(ak, y));
       } else {
         TextBuffer am = q.Eh(" ");
         string an = "Success: ({0} ms).";
         y = new object[1];
         y[0] = StopwatchClock.B() - m;
-        am.Eh(MessageFormatter.H(an, y));
+        am.Eh(MessageFormatter.Format(an, y));
       }
 
       b.RC(q.ToString(), 1);
@@ -974,7 +974,7 @@ namespace GoogleCalendarProvider {
       try {
         return int.Parse(b);
       } catch (Exception h) {
-        throw new KeywordException("mirorel:parseint", MessageFormatter.D("The value {0} is not a valid integer.", b), h);
+        throw new KeywordException("mirorel:parseint", MessageFormatter.Format("The value {0} is not a valid integer.", b), h);
       }
     }
 
@@ -1152,7 +1152,7 @@ namespace GoogleCalendarProvider {
       // A null or empty column list is reported as a missing table, not as an empty result.
       bool y = m != null && m.Length != 0;
       if (!y) {
-        throw MessageFormatter.T("ListColumns", "A table could not be found that matches {0}.", new object[] {l});
+        throw MessageFormatter.CreateError("ListColumns", "A table could not be found that matches {0}.", new object[] {l});
       }
 
       s = m;
@@ -1211,7 +1211,7 @@ namespace GoogleCalendarProvider {
         string ap = "A table could not be found that matches {0}.";
         ag = new object[1];
         ag[0] = l;
-        throw MessageFormatter.T(ao, ap, ag);
+        throw MessageFormatter.CreateError(ao, ap, ag);
       }
 
       // If the name is in both the table list and the view list, it throws as ambiguous.
@@ -1221,7 +1221,7 @@ namespace GoogleCalendarProvider {
         string av = "Only one table was requested, yet information for multiple tables was returned when searching for {0}";
         ag = new object[1];
         ag[0] = l;
-        throw MessageFormatter.T(@as, av, ag);
+        throw MessageFormatter.CreateError(@as, av, ag);
       }
 
       af = !s.ContainsName(l);
@@ -1248,7 +1248,7 @@ namespace GoogleCalendarProvider {
         s[0] = b;
         s[1] = h.GetTableNameAt(0);
         s[2] = l;
-        throw MessageFormatter.T("SQLParser", "Unrecognized column [{0}] in query for table [{1}].", s);
+        throw MessageFormatter.CreateError("SQLParser", "Unrecognized column [{0}] in query for table [{1}].", s);
       }
 
       m = k;
@@ -1833,7 +1833,7 @@ namespace GoogleCalendarProvider {
       } catch (Exception af) {
         ak = k == null;
         if (!ak) {
-          k.Log(2, "", MessageFormatter.H("Warning: {0}", ConnectionStringUtil.On(af)));
+          k.Log(2, "", MessageFormatter.Format("Warning: {0}", ConnectionStringUtil.On(af)));
         }
       }
 

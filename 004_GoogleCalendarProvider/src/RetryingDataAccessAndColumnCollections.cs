@@ -680,22 +680,22 @@ namespace GoogleCalendarProvider
 
 		public virtual string GetExtraInfo3(int index, string key)
 		{
-			throw MessageFormatter.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string GetExtraInfo2(string name, string key)
 		{
-			throw MessageFormatter.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string[] ListExtraInfoNames2(int index, string key)
 		{
-			throw MessageFormatter.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string[] ListExtraInfoNames3(string name)
 		{
-			throw MessageFormatter.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		/// <summary>
@@ -762,7 +762,7 @@ namespace GoogleCalendarProvider
 
 		protected internal virtual void ThrowIndexOutOfRange(int index)
 		{
-			throw MessageFormatter.T("Collection", "The {0} {1} out of range", new object[]
+			throw MessageFormatter.CreateError("Collection", "The {0} {1} out of range", new object[]
 			{
 				"index",
 				index
@@ -771,7 +771,7 @@ namespace GoogleCalendarProvider
 
 		protected internal virtual void ThrowKeyNotFound(string key)
 		{
-			throw MessageFormatter.T("Collection", "The key [{0}] does not exist.", new object[]
+			throw MessageFormatter.CreateError("Collection", "The key [{0}] does not exist.", new object[]
 			{
 				key
 			});
@@ -1235,13 +1235,13 @@ namespace GoogleCalendarProvider
 		{
 			if (this.Count() > 0)
 			{
-				throw new KeywordException("SqlException", MessageFormatter.D("Invalid column index [{0}] for table '{1}'.", new object[]
+				throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column index [{0}] for table '{1}'.", new object[]
 				{
 					index,
 					this.GetTableNameAt(0)
 				}));
 			}
-			throw new KeywordException("SqlException", MessageFormatter.D("Invalid column index [{0}]", new object[]
+			throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column index [{0}]", new object[]
 			{
 				index
 			}));
@@ -1251,13 +1251,13 @@ namespace GoogleCalendarProvider
 		{
 			if (this.Count() > 0)
 			{
-				throw new KeywordException("SqlException", MessageFormatter.D("Invalid column name '{0}' for table '{1}'.", new object[]
+				throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column name '{0}' for table '{1}'.", new object[]
 				{
 					key,
 					this.GetTableNameAt(0)
 				}));
 			}
-			throw new KeywordException("SqlException", MessageFormatter.D("Invalid column name '{0}'.", new object[]
+			throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column name '{0}'.", new object[]
 			{
 				key
 			}));

@@ -203,7 +203,7 @@ namespace GoogleCalendarProvider
 					this.attemptCount,
 					StringUtil.On(exception)
 				};
-				logger.RC(MessageFormatter.H(format, args), 2);
+				logger.RC(MessageFormatter.Format(format, args), 2);
 			}
 		}
 

@@ -94,7 +94,7 @@ namespace GoogleCalendarProvider {
                                 adapter.InsertCommand.Transaction = transaction;
 
                             if (Logger != null)
-                                Logger.Log(SqlSession.aqo, "", MessageFormatter.B("Started transaction"));
+                                Logger.Log(SqlSession.aqo, "", MessageFormatter.Format("Started transaction"));
                         }
                     } else {
                         // Without the transaction option the command is attached once to the
@@ -113,7 +113,7 @@ namespace GoogleCalendarProvider {
                             value = ConvertValue(value, column, options);
                         } catch (Exception ex) {
                             if (Logger != null)
-                                Logger.Log(SqlSession.aqm, "", MessageFormatter.B("The value [{0}] for column [{1}] is not suitable for type: [{2}].", new object[]{ value != null ? string.Concat(value) : "<NULL>", column.GetColumnName(), column.GetDataTypeName()}));
+                                Logger.Log(SqlSession.aqm, "", MessageFormatter.Format("The value [{0}] for column [{1}] is not suitable for type: [{2}].", new object[]{ value != null ? string.Concat(value) : "<NULL>", column.GetColumnName(), column.GetDataTypeName()}));
                                 
                             // A value that fails conversion is logged and written as NULL instead
                             // of failing the row.
@@ -196,7 +196,7 @@ namespace GoogleCalendarProvider {
                             else
                                 parameterLog.Eh(", ");
 
-                            parameterLog.Eh(MessageFormatter.B("[Parameter Column:{0}, DataType:{1}, Value:{2}]", new object[] {column.GetColumnAlias(), column.GetDataType(), value != null ? value : "<NULL>"}));
+                            parameterLog.Eh(MessageFormatter.Format("[Parameter Column:{0}, DataType:{1}, Value:{2}]", new object[] {column.GetColumnAlias(), column.GetDataType(), value != null ? value : "<NULL>"}));
                         }
 
                         values[i] = value;
@@ -260,7 +260,7 @@ namespace GoogleCalendarProvider {
                         ProgressTracker.K(options.G, 1L);
 
                     if (Logger != null)
-                        Logger.Log(SqlSession.aqo, "", MessageFormatter.B("Prepared Parameters: {0}.", new object[]{parameterLog.ToString()}));
+                        Logger.Log(SqlSession.aqo, "", MessageFormatter.Format("Prepared Parameters: {0}.", new object[]{parameterLog.ToString()}));
 
                     if (options.S) {
                         // With batchSize 50 the table is flushed after rows 50, 100 and so on; the
@@ -274,7 +274,7 @@ namespace GoogleCalendarProvider {
                             CommitTransaction(ref transaction);
 
                             if (Logger != null)
-                                Logger.Log(SqlSession.aqo, "", MessageFormatter.B("Ended transaction"));
+                                Logger.Log(SqlSession.aqo, "", MessageFormatter.Format("Ended transaction"));
                         }
                     }
                 }

@@ -56,7 +56,7 @@ namespace GoogleCalendarProvider {
 
 		private TableInfo FindTable(string name) {
 			foreach (TableInfo t in ListTables()) if (ConnectionStringUtil.WJ(t.GetTableName(), name)) return t;
-			throw new KeywordException("ListTables", MessageFormatter.D("A table could not be found that matches {0}.", name));
+			throw new KeywordException("ListTables", MessageFormatter.Format("A table could not be found that matches {0}.", name));
 		}
 
 		internal static bool IsSystemTable(string name) { return name != null && name.StartsWith("sys_", StringComparison.OrdinalIgnoreCase); }
@@ -224,7 +224,7 @@ namespace GoogleCalendarProvider {
 				case StatementType.INSERT: operation = "INSERT"; method = "POST"; break;
 				case StatementType.UPDATE: operation = "UPDATE"; method = "MERGE"; break;
 				case StatementType.DELETE: operation = "DELETE"; method = "DELETE"; break;
-				default: throw new KeywordException("ExecutionException", MessageFormatter.D("The statement is not supported: {0}", parser.GetOriginal()));
+				default: throw new KeywordException("ExecutionException", MessageFormatter.Format("The statement is not supported: {0}", parser.GetOriginal()));
 			}
 			ApplyScriptSettings(input, ProviderSchema.Default().GetScript(table.GetTableName() + ".RSD"), method);
 			SimpleList<HttpHeaderSet> rows = Run(operation, input, objects);
@@ -299,11 +299,11 @@ namespace GoogleCalendarProvider {
 		/// <summary>Runs a registered operation and returns the rows it made.</summary>
 		private SimpleList<HttpHeaderSet> Run(string operation, HttpHeaderSet input, ObjectDictionary objects) {
 			Type type = ProviderConfig.CommandTypes.getValue(Operations + operation);
-			if (type == null) throw new KeywordException("ExecutionException", MessageFormatter.D("The operation {0} is not registered.", operation));
+			if (type == null) throw new KeywordException("ExecutionException", MessageFormatter.Format("The operation {0} is not registered.", operation));
 			HttpClientHelper context = new HttpClientHelper(input);
 			context.SetObject("connection", connection);
 			if (objects != null) foreach (System.Collections.DictionaryEntry e in objects) context.SetObject((string)e.Key, e.Value);
-			Native.RC(MessageFormatter.D("Executing operation {0}.", operation), 2);
+			Native.RC(MessageFormatter.Format("Executing operation {0}.", operation), 2);
 			((Document)Activator.CreateInstance(type)).Execute(context);
 			return new SimpleList<HttpHeaderSet>(context.getRows());
 		}
@@ -320,7 +320,7 @@ namespace GoogleCalendarProvider {
 		public ProtocolTracingStreamBuilder(IDataConnection connection, IDataAccess next) : base(connection, next) { }
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
-			((NativeConnection2)connection).RC(MessageFormatter.D("Executing query: [{0}].", query.GetQuery().GetOriginal()), 2);
+			((NativeConnection2)connection).RC(MessageFormatter.Format("Executing query: [{0}].", query.GetQuery().GetOriginal()), 2);
 			SqlQueryStatement select = query.GetQuery().GetSelect();
 			bool where = select is SqlSelectStatement && select.GetCriteria() != null && select.GetTableName() != null && !EncodingProtocol.IsSystemTable(select.GetTableName());
 			if (SqlMemoryQuery.IsEnhanced(query) || where)

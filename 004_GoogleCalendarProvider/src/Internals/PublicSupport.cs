@@ -32,11 +32,8 @@ namespace GoogleCalendarProvider {
 		public static string Format(string format, params object[] args) {
 			return args == null || args.Length == 0 ? format : string.Format(CultureInfo.InvariantCulture, format, args);
 		}
-		public static string D(string format, params object[] args) { return Format(format, args); }
 		public static KeywordException CreateError(string code, string format, Exception inner, params object[] args) { return new KeywordException(code, Format(format, args), inner); }
-		public static string H(string format, params object[] args) { return Format(format, args); }
-		public static string B(string format, params object[] args) { return Format(format, args); }
-		public static KeywordException T(string code, string format, object[] args) { return new KeywordException(code, Format(format, args)); }
+		public static KeywordException CreateError(string code, string format, object[] args) { return new KeywordException(code, Format(format, args)); }
 	}
 
 	/// <summary>

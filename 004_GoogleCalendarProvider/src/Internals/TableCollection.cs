@@ -28,7 +28,7 @@ namespace GoogleCalendarProvider {
 		protected internal override string GetKeyName(TableInfo t) { return t.GetTableName(); }
 
 		protected internal override void ThrowKeyNotFound(string key) {
-			throw new KeywordException("ListTables", MessageFormatter.D("A table could not be found that matches {0}.", new object[] { key }));
+			throw new KeywordException("ListTables", MessageFormatter.Format("A table could not be found that matches {0}.", new object[] { key }));
 		}
 
 		protected internal override bool MatchesFilter(TableInfo t, int matchType, string matchVal, string refColumnName) {

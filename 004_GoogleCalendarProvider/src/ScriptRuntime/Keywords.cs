@@ -140,7 +140,7 @@ namespace GoogleCalendarProvider
 		public string e(RequestContext context)
 		{
 			if (text == null || text.IndexOf('[') < 0) return text;
-			throw new ScriptException("", MessageFormatter.D("The value [{0}] can't be evaluated: the schema-script runtime is not part of this build.", text), node);
+			throw new ScriptException("", MessageFormatter.Format("The value [{0}] can't be evaluated: the schema-script runtime is not part of this build.", text), node);
 		}
 
 		public override string ToString() { return text; }
@@ -219,7 +219,7 @@ namespace GoogleCalendarProvider
 		/// <summary>Calls a script with an input row: refused, the script interpreter isn't in this build.</summary>
 		public HttpHeaderSet[] ls(string script, HttpHeaderSet input, HttpHeaderSet output)
 		{
-			throw new KeywordException("", MessageFormatter.D("The script [{0}] can't be run: the schema-script runtime is not part of this build.", script));
+			throw new KeywordException("", MessageFormatter.Format("The script [{0}] can't be run: the schema-script runtime is not part of this build.", script));
 		}
 	}
 

@@ -173,7 +173,7 @@ namespace GoogleCalendarProvider
 				SessionManager session = Owner.GetSession();
 				ProcedureDescriptor procedure = session.FindProcedure(Target as string);
 				if (procedure == null)
-					throw new ApiException("CoreException", MessageFormatter.D("No script was found for [{0}].", Target));
+					throw new ApiException("CoreException", MessageFormatter.Format("No script was found for [{0}].", Target));
 				ResultCollector collector = new ResultCollector();
 				HttpClientHelper context = new HttpClientHelper(Context.getUri(), collector);
 				session.Execute(context, procedure);
@@ -324,7 +324,7 @@ namespace GoogleCalendarProvider
 			string path = Context.getValue("script") ?? CacheId as string;
 			ProcedureDescriptor procedure = Session.FindProcedure(path);
 			if (procedure == null)
-				throw new ApiException("CoreException", MessageFormatter.D("No script was found for [{0}].", path));
+				throw new ApiException("CoreException", MessageFormatter.Format("No script was found for [{0}].", path));
 			Session.Execute(new HttpClientHelper(Context.getUri(), Rows), procedure);
 		}
 	}

@@ -114,7 +114,7 @@ namespace GoogleCalendarProvider
 
 		public void bq(ParameterSet parameters)
 		{
-			throw new ApiException("CoreException", MessageFormatter.D("The procedure [{0}] can't be run: the schema-script runtime is not part of this build.", name));
+			throw new ApiException("CoreException", MessageFormatter.Format("The procedure [{0}] can't be run: the schema-script runtime is not part of this build.", name));
 		}
 	}
 

@@ -133,7 +133,7 @@ namespace GoogleCalendarProvider
 		public IResultSet GetResult(string name)
 		{
 			IResultSet result = results.getValue(name);
-			if (result == null) throw new KeywordException("ExecutionException", MessageFormatter.D("There is no result named [{0}].", name));
+			if (result == null) throw new KeywordException("ExecutionException", MessageFormatter.Format("There is no result named [{0}].", name));
 			return result;
 		}
 	}

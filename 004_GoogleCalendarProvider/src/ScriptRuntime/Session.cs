@@ -26,7 +26,7 @@ namespace GoogleCalendarProvider
 		/// <summary>Runs a script procedure: refused, the script interpreter isn't in this build.</summary>
 		public void bR(string script)
 		{
-			throw new ApiException("CoreException", MessageFormatter.D("The script [{0}] can't be run: the schema-script runtime is not part of this build.", script));
+			throw new ApiException("CoreException", MessageFormatter.Format("The script [{0}] can't be run: the schema-script runtime is not part of this build.", script));
 		}
 
 		/// <summary>The input's values as named parameters.</summary>

@@ -75,7 +75,7 @@ namespace GoogleCalendarProvider
 
 		public object yX(IJoinRow row)
 		{
-			throw new NotSupportedException(MessageFormatter.D("The column [{0}] can't be evaluated: the query planner is not part of this build.", column.GetColumnName()));
+			throw new NotSupportedException(MessageFormatter.Format("The column [{0}] can't be evaluated: the query planner is not part of this build.", column.GetColumnName()));
 		}
 
 		public IJoinNode yX() { return definition; }

@@ -1588,7 +1588,7 @@ namespace System.Data.CData.GoogleCalendar {
     /// Builds the exception thrown for any keyword that is neither documented nor a hidden option.
     /// </summary>
     private Exception InvalidKeyword(string keyword) {
-        return new ArgumentException(MessageFormatter.D("Keyword not supported: '{0}'", new object[] { keyword }));
+        return new ArgumentException(MessageFormatter.Format("Keyword not supported: '{0}'", new object[] { keyword }));
     }
 
 	/// <summary>
