@@ -26,8 +26,8 @@ namespace FacebookConnector
 
         buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        buffer.Fg(Indent + "<code>" + PathUtil.E(e.L()) + "</code>\r\n");
-        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.E(e.k()) + "</message>\r\n");
+        buffer.Fg(Indent + "<code>" + PathUtil.EscapeXml(e.L()) + "</code>\r\n");
+        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.EscapeXml(e.k()) + "</message>\r\n");
         buffer.Fg ("</error>");
 
         FlushResponse(dt, 400);
@@ -97,7 +97,7 @@ namespace FacebookConnector
         if (nval != null)
         {
           buffer.Fg(Indent2 + "<" + name + ">");
-          buffer.Fg(PathUtil.E(nval));
+          buffer.Fg(PathUtil.EscapeXml(nval));
           buffer.Fg("</" + name + ">\r\n");
         }
         else

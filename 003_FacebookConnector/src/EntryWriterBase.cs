@@ -63,15 +63,15 @@ namespace FacebookConnector
       KeyBuffer.X(0);
       KeyBuffer.Fg("(");
 
-      if (keyName != null && !PathUtil.G(row.N(keyName)))
-        KeyValue = PathUtil.E(row.N(keyName));
+      if (keyName != null && !PathUtil.IsNullOrEmpty(row.N(keyName)))
+        KeyValue = PathUtil.EscapeXml(row.N(keyName));
       else
         KeyValue = string.Concat(RowIndex);
 
       string type = (keyName != null ? MapPropertyType(keyName.ToLower()) : "");
 
       if (type.ToLower().Equals("string"))
-        KeyBuffer.Fg("'" + PathUtil.E(KeyValue) + "'");
+        KeyBuffer.Fg("'" + PathUtil.EscapeXml(KeyValue) + "'");
       else
         KeyBuffer.Fg(KeyValue);
 
@@ -110,7 +110,7 @@ namespace FacebookConnector
 
     public virtual void Initialize(ExecutionContext context)
     {
-      if (PathUtil.i("FormatAsEntry", context.aqf))
+      if (PathUtil.IsFlagSet("FormatAsEntry", context.aqf))
         formatAsEntry = true;
 
       if (RequestParams == null)
@@ -158,7 +158,7 @@ namespace FacebookConnector
 
       string select = RequestParams.BS("odata:select", true);
 
-      if (!PathUtil.G(select))
+      if (!PathUtil.IsNullOrEmpty(select))
       {
         string[] names = StringHelper.Da(select, true);
 
@@ -288,8 +288,8 @@ namespace FacebookConnector
 
         Output.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         Output.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        Output.Fg("<code>" + PathUtil.E(error.L()) + "</code>\r\n");
-        Output.Fg("<message>" + PathUtil.E(error.k()) + "</message>\r\n");
+        Output.Fg("<code>" + PathUtil.EscapeXml(error.L()) + "</code>\r\n");
+        Output.Fg("<message>" + PathUtil.EscapeXml(error.k()) + "</message>\r\n");
         Output.Fg ("</error>");
 
         FlushResponse(context);
@@ -316,7 +316,7 @@ namespace FacebookConnector
       Output.Fg(Indent + "<updated>");
 
       if (RequestParams.BS("atom:updated", true) == null)
-        Output.Fg(PathUtil.o());
+        Output.Fg(PathUtil.UtcNow());
       else
         Output.Fg(RequestParams.BS("atom:updated", true));
 
@@ -329,7 +329,7 @@ namespace FacebookConnector
 
       string nCount = RequestParams.BS("odata:count", true);
 
-      if (!PathUtil.G(nCount))
+      if (!PathUtil.IsNullOrEmpty(nCount))
         Output.Fg(Indent + "<m:count>" + nCount + "</m:count>");
     }
 
@@ -403,7 +403,7 @@ namespace FacebookConnector
       }
 
       entryBuffer.Fg("<title>").Fg(KeyValue).Fg ("</title>");
-      entryBuffer.Fg("<id>").Fg(PathUtil.E (BaseUri) + PathUtil.E (EntityName) + KeyBuffer.ToString ()).Fg("</id>");
+      entryBuffer.Fg("<id>").Fg(PathUtil.EscapeXml (BaseUri) + PathUtil.EscapeXml (EntityName) + KeyBuffer.ToString ()).Fg("</id>");
 
       if (container != null && container.Length > 0)
         entryBuffer.Fg("<category term=\"Internal" + container + "Schema." + EntityName + "\" scheme=\"http://schemas.microsoft.com/ado/2007/08/dataservices/scheme\" />");
@@ -428,7 +428,7 @@ namespace FacebookConnector
 
           entryBuffer.Fg("<d:").Fg(name);
 
-          if (!PathUtil.G (edmval))
+          if (!PathUtil.IsNullOrEmpty (edmval))
           {
             entryBuffer.Fg(" m:type=\"").Fg(edmval).Fg("\"");
 
@@ -449,7 +449,7 @@ namespace FacebookConnector
           if (val == null)
             entryBuffer.Fg ("/>");
           else
-            entryBuffer.Fg(">").Fg(PathUtil.E(val)).Fg("</d:").Fg(name).Fg(">");
+            entryBuffer.Fg(">").Fg(PathUtil.EscapeXml(val)).Fg("</d:").Fg(name).Fg(">");
         }
       }
 
@@ -463,7 +463,7 @@ namespace FacebookConnector
 
     protected internal string MapPropertyName (string name)
     {
-      bool missing = PathUtil.G (name) || !PropertyMap.ContainsKey (name);
+      bool missing = PathUtil.IsNullOrEmpty (name) || !PropertyMap.ContainsKey (name);
 
       string ret;
 
@@ -480,7 +480,7 @@ namespace FacebookConnector
 
     protected internal string MapPropertyType (string name)
     {
-      bool missing = PathUtil.G (name) || !PropertyMap.ContainsKey (name);
+      bool missing = PathUtil.IsNullOrEmpty (name) || !PropertyMap.ContainsKey (name);
 
       string ret;
 

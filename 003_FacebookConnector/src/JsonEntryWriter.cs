@@ -138,7 +138,7 @@ namespace FacebookConnector
 
         string totalCount = RequestParams.BS ("odata:count", true);
 
-        if (!PathUtil.G (totalCount))
+        if (!PathUtil.IsNullOrEmpty (totalCount))
         {
           Output.Fg(", \"__count\": \"" + totalCount + "\"\r\n");
         }
@@ -190,7 +190,7 @@ namespace FacebookConnector
     {
       string callback = RequestParams.BS ("odata:callback", true);
 
-      if (PathUtil.G (callback))
+      if (PathUtil.IsNullOrEmpty (callback))
         return null;
 
       foreach (char ch in callback)

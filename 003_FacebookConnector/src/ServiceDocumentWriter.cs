@@ -46,8 +46,8 @@ namespace FacebookConnector
         started = true;
       }
 
-      Output.Fg("<mirorel:ecode>" + PathUtil.E(error.L()) + "</mirorel:ecode>");
-      Output.Fg("<mirorel:emessage>" + PathUtil.E(message) + "</mirorel:emessage>");
+      Output.Fg("<mirorel:ecode>" + PathUtil.EscapeXml(error.L()) + "</mirorel:ecode>");
+      Output.Fg("<mirorel:emessage>" + PathUtil.EscapeXml(message) + "</mirorel:emessage>");
 
       FlushResponse (context);
     }
@@ -123,11 +123,11 @@ namespace FacebookConnector
     protected internal virtual void WriteCollection (string name)
     { 
       Output.Fg(Indent2 + "<collection href=\"");
-      Output.Fg(PathUtil.E(name));
+      Output.Fg(PathUtil.EscapeXml(name));
       Output.Fg("\">\r\n");
 
       Output.Fg(Indent3 + "<atom:title>");
-      Output.Fg(PathUtil.E(name));
+      Output.Fg(PathUtil.EscapeXml(name));
       Output.Fg("</atom:title>\r\n");
 
       Output.Fg(Indent2 + "</collection>\r\n");

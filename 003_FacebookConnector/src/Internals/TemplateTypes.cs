@@ -344,25 +344,25 @@ namespace FacebookConnector
 		void WriteError(ExecutionContext context, DateException error);
 	}
 
-	/// <summary>Text helpers of the writers: E escapes for XML, G tells null or empty, i reads a flag of a scope, o gives the time now.</summary>
+	/// <summary>Text helpers of the writers: EscapeXml escapes for XML, IsNullOrEmpty tells null or empty, IsFlagSet reads a flag of a scope, UtcNow gives the time now.</summary>
 	internal static class PathUtil
 	{
-		public static string E(string value)
+		public static string EscapeXml(string value)
 		{
 			return value == null ? "" : System.Security.SecurityElement.Escape(value);
 		}
 
-		public static bool G(string value)
+		public static bool IsNullOrEmpty(string value)
 		{
 			return string.IsNullOrEmpty(value);
 		}
 
-		public static bool i(string name, ScriptScope scope)
+		public static bool IsFlagSet(string name, ScriptScope scope)
 		{
 			return scope != null && Strings.xj(scope.Settings.t(name) as string, false);
 		}
 
-		public static string o()
+		public static string UtcNow()
 		{
 			return DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
 		}
