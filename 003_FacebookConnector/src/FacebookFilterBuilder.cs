@@ -358,7 +358,7 @@ namespace FacebookConnector
                                         try {
                                             sqlValue = sqlExpressionList.GetExprList()[j].Evaluate();
                                         } catch (global::System.Exception exception) {
-                                            throw new FilterException("", ErrorTextHelper.A(exception));
+                                            throw new FilterException("", ErrorTextHelper.MessageOf(exception));
                                         }
                                         string itemValue;
                                         flag = (sqlValue.GetValueType() == EvdeFen.Sql.SqlValueType.NULL);
@@ -391,7 +391,7 @@ namespace FacebookConnector
                                             text2 = "";
                                         }
                                     } catch (global::System.Exception exception2) {
-                                        throw new FilterException("", ErrorTextHelper.A(exception2));
+                                        throw new FilterException("", ErrorTextHelper.MessageOf(exception2));
                                     }
                                 }
                                 flag = flag2;

@@ -844,7 +844,7 @@ namespace FacebookConnector {
 					columns = this.connection.x(catalogName, schemaName, tableName);
 				}
 				catch (Exception ex) {
-					this.connection.tY(ErrorTextHelper.A(ex), 1);
+					this.connection.tY(ErrorTextHelper.MessageOf(ex), 1);
 				}
 			} else {
 				ColumnRequestOptions requestOptions = new ColumnRequestOptions();
@@ -859,7 +859,7 @@ namespace FacebookConnector {
 					columns = new ColumnMetadata(array);
 				}
 				catch (Exception ex) {
-					this.connection.tY(ErrorTextHelper.A(ex), 1);
+					this.connection.tY(ErrorTextHelper.MessageOf(ex), 1);
 				}
 			}
 			// Pattern filters apply after the fetch. The column name filter below applies on top
@@ -1001,7 +1001,7 @@ namespace FacebookConnector {
 					array = this.connection.b(catalogName, schemaName, tableName, 2);
 				}
 				catch (Exception ex) {
-					this.connection.tY(ErrorTextHelper.A(ex), 1);
+					this.connection.tY(ErrorTextHelper.MessageOf(ex), 1);
 				}
 				return this.CreateForeignKeyRows(array, "FOREIGNKEY_TYPE_EXPORT");
 			}
@@ -1009,7 +1009,7 @@ namespace FacebookConnector {
 				array = this.connection.b(catalogName, schemaName, tableName, 1);
 			}
 			catch (Exception ex) {
-				this.connection.tY(ErrorTextHelper.A(ex), 1);
+				this.connection.tY(ErrorTextHelper.MessageOf(ex), 1);
 			}
 			return this.CreateForeignKeyRows(array, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -1653,7 +1653,7 @@ namespace FacebookConnector {
 						return FacebookMetadataAccess.FilterRows(criteria.GetResolvedLeftName(), criteria.GetOperatorAsString(), criteria.GetRight().Evaluate().GetValueAsString(null), rows);
 					}
 					catch (Exception ex) {
-						throw new FilterException("", ErrorTextHelper.A(ex), ex);
+						throw new FilterException("", ErrorTextHelper.MessageOf(ex), ex);
 					}
 				}
 			}
@@ -1668,7 +1668,7 @@ namespace FacebookConnector {
 						return FacebookMetadataAccess.FilterRows(criteria.GetResolvedLeftName(), criteria.GetOperatorAsString(), criteria.GetRight().Evaluate().GetValueAsString(null), rows);
 					}
 					catch (Exception ex) {
-						throw new FilterException("", ErrorTextHelper.A(ex), ex);
+						throw new FilterException("", ErrorTextHelper.MessageOf(ex), ex);
 					}
 				}
 			}

@@ -889,7 +889,7 @@ namespace FacebookConnector
         }
         catch (WebException ex)
         {
-          ErrorTextHelper error = new ErrorTextHelper((Exception) ex, 151, "Cannot get HTTP request stream: " + ErrorTextHelper.A(ex));
+          ErrorTextHelper error = new ErrorTextHelper((Exception) ex, 151, "Cannot get HTTP request stream: " + ErrorTextHelper.MessageOf(ex));
           this.NK(error);
           throw error;
         }
@@ -909,7 +909,7 @@ namespace FacebookConnector
             }
             catch (IOException ex)
             {
-              throw new ErrorTextHelper((Exception) ex, 151, "Cannot open AttachedFile: " + ErrorTextHelper.A(ex));
+              throw new ErrorTextHelper((Exception) ex, 151, "Cannot open AttachedFile: " + ErrorTextHelper.MessageOf(ex));
             }
           }
           base.B = 0L;
@@ -940,7 +940,7 @@ namespace FacebookConnector
             }
             catch (IOException ex)
             {
-              throw new ErrorTextHelper((Exception) ex, 151, "Cannot upload data: " + ErrorTextHelper.A(ex));
+              throw new ErrorTextHelper((Exception) ex, 151, "Cannot upload data: " + ErrorTextHelper.MessageOf(ex));
             }
           }
           if (uploadStream != null)
@@ -961,7 +961,7 @@ namespace FacebookConnector
             }
             catch (IOException ex)
             {
-              throw new ErrorTextHelper((Exception) ex, 151, "Cannot upload " + str + ": " + ErrorTextHelper.A(ex));
+              throw new ErrorTextHelper((Exception) ex, 151, "Cannot upload " + str + ": " + ErrorTextHelper.MessageOf(ex));
             }
             finally
             {
@@ -1000,7 +1000,7 @@ namespace FacebookConnector
         if (ex.Response != null)
           httpWebResponse = (HttpWebResponse) ex.Response;
         else
-          responseError = new ErrorTextHelper((Exception) ex, 151, "Cannot retrieve HTTP response: " + ErrorTextHelper.A(ex));
+          responseError = new ErrorTextHelper((Exception) ex, 151, "Cannot retrieve HTTP response: " + ErrorTextHelper.MessageOf(ex));
       }
       catch (ErrorTextHelper ex)
       {
@@ -1008,7 +1008,7 @@ namespace FacebookConnector
       }
       catch (Exception ex)
       {
-        responseError = new ErrorTextHelper(ex, 151, "Cannot retrieve HTTP response: " + ErrorTextHelper.A(ex));
+        responseError = new ErrorTextHelper(ex, 151, "Cannot retrieve HTTP response: " + ErrorTextHelper.MessageOf(ex));
       }
       if (!ac)
         this.NK(responseError);
@@ -1088,7 +1088,7 @@ namespace FacebookConnector
           }
           catch (Exception ex)
           {
-            ErrorTextHelper error = new ErrorTextHelper(ex, 151, "HTTP protocol error. Cannot read reply: " + ErrorTextHelper.A(ex));
+            ErrorTextHelper error = new ErrorTextHelper(ex, 151, "HTTP protocol error. Cannot read reply: " + ErrorTextHelper.MessageOf(ex));
             this.NZ(error);
             throw error;
           }
@@ -1236,7 +1236,7 @@ namespace FacebookConnector
               }
               catch (IOException ioEx)
               {
-                throw new ErrorTextHelper((Exception) ioEx, 151, "Cannot open AttachedFile: " + ErrorTextHelper.A(ioEx));
+                throw new ErrorTextHelper((Exception) ioEx, 151, "Cannot open AttachedFile: " + ErrorTextHelper.MessageOf(ioEx));
               }
             }
             if (this.useChunkedEncoding)
@@ -1356,7 +1356,7 @@ namespace FacebookConnector
               }
               catch (IOException ex)
               {
-                throw new ErrorTextHelper((Exception) ex, 151, "Cannot open AttachedFile: " + ErrorTextHelper.A(ex));
+                throw new ErrorTextHelper((Exception) ex, 151, "Cannot open AttachedFile: " + ErrorTextHelper.MessageOf(ex));
               }
             }
             this.http2Session.V(new byte[0], 0, 0, true);
@@ -1418,7 +1418,7 @@ namespace FacebookConnector
         }
         catch (Exception ex)
         {
-          throw new ErrorTextHelper(ex, 151, "Cannot upload " + ac + ": " + ErrorTextHelper.A(ex));
+          throw new ErrorTextHelper(ex, 151, "Cannot upload " + ac + ": " + ErrorTextHelper.MessageOf(ex));
         }
       }
       finally
@@ -1455,7 +1455,7 @@ namespace FacebookConnector
         }
         catch (Exception ex)
         {
-          throw new ErrorTextHelper(ex, 151, "Cannot upload " + ac + ": " + ErrorTextHelper.A(ex));
+          throw new ErrorTextHelper(ex, 151, "Cannot upload " + ac + ": " + ErrorTextHelper.MessageOf(ex));
         }
       }
       finally

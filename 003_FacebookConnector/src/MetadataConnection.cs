@@ -681,7 +681,7 @@ namespace FacebookConnector {
           ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.NONE);
         }
       } catch (Exception ex) {
-        Connection.tY(ErrorTextHelper.A(ex), 0);
+        Connection.tY(ErrorTextHelper.MessageOf(ex), 0);
       }
     } 
 

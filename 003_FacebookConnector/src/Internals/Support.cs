@@ -259,7 +259,7 @@ namespace FacebookConnector
 	/// <summary>The text of an error for messages.</summary>
 	internal static class ErrorTextHelper
 	{
-		public static string A(Exception e)
+		public static string MessageOf(Exception e)
 		{
 			return e == null ? "" : e.Message;
 		}
