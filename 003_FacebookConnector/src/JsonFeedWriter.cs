@@ -148,7 +148,7 @@ namespace FacebookConnector
       catch (System.Exception ex)
       {
         throw new DateException("mirorel:ds_response", "Unable to write an ATOM feed to the response stream." + 
-                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+                                  "The write failed because of the following error." + ErrorUtil.MessageOf(ex));
       }
     }
   }

@@ -494,7 +494,7 @@ namespace FacebookConnector
             }
             catch (System.Exception ex)
             {
-                throw new DateException("mirorel:console_repsonse", "Unable to write ect to the response.The write failed because of the following error." + ErrorUtil.t(ex));
+                throw new DateException("mirorel:console_repsonse", "Unable to write ect to the response.The write failed because of the following error." + ErrorUtil.MessageOf(ex));
             }
         }
         private string MapTypeName(string dataType)

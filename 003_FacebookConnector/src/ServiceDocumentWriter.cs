@@ -174,7 +174,7 @@ namespace FacebookConnector
       catch (System.Exception ex)
       {
         throw new DateException("mirorel:atom_repsonse", "Unable to write an ATOM feed to the response stream." + 
-                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+                                  "The write failed because of the following error." + ErrorUtil.MessageOf(ex));
       }
     }
 

@@ -314,7 +314,7 @@ namespace FacebookConnector {
 					}
 				}
 			} catch (System.Exception ex) {
-				throw new TagException("mirorel:includec", "Could not include file " + path + ". " + ErrorUtil.t(ex), element);
+				throw new TagException("mirorel:includec", "Could not include file " + path + ". " + ErrorUtil.MessageOf(ex), element);
 			}
 		}
 	}
@@ -410,7 +410,7 @@ namespace FacebookConnector {
 			try {
 				source = PathUtil.A((ActionContext)null, path);
 			} catch (DateException ex) {
-				throw new TagException("mirorel:include", "Unable to read the file specified in include." + ErrorUtil.t(ex), this.element);
+				throw new TagException("mirorel:include", "Unable to read the file specified in include." + ErrorUtil.MessageOf(ex), this.element);
 			}
 			// The source text is cached under the resolved path; a second call returns it without
 			// reading the file again.
@@ -459,7 +459,7 @@ namespace FacebookConnector {
 					}
 				}
 			} catch (System.Exception ex) {
-				throw new TagException("mirorel:include", "Could not include file " + path + ". " + ErrorUtil.t(ex), this.element);
+				throw new TagException("mirorel:include", "Could not include file " + path + ". " + ErrorUtil.MessageOf(ex), this.element);
 			}
 			return null;
 		}

@@ -399,10 +399,10 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The message of an error (t).</summary>
+	/// <summary>The message of an error (MessageOf).</summary>
 	internal static class ErrorUtil
 	{
-		public static string t(Exception e)
+		public static string MessageOf(Exception e)
 		{
 			return e == null ? "" : e.Message;
 		}
