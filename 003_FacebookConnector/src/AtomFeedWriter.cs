@@ -136,7 +136,7 @@ namespace FacebookConnector
 
         ByteStream resp = context.aqn;
 
-        bytes = BytesUtil.E(buffer.ToString());
+        bytes = BytesUtil.Utf8Bytes(buffer.ToString());
 
         if (resp != null)
         {

@@ -248,7 +248,7 @@ namespace FacebookConnector
 
         ByteStream resp = ResponseStream;
 
-        bytes = BytesUtil.E(Output.ToString());
+        bytes = BytesUtil.Utf8Bytes(Output.ToString());
 
         if (resp == null && context.aqn != null)
           resp = context.aqn;

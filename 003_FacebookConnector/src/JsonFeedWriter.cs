@@ -135,7 +135,7 @@ namespace FacebookConnector
 
         ByteStream stream = context.aqn;
 
-        bytes = BytesUtil.E(buffer.ToString());
+        bytes = BytesUtil.Utf8Bytes(buffer.ToString());
 
         if (stream != null)
         {

@@ -483,7 +483,7 @@ namespace FacebookConnector
                 {
                     context.p("").Bz("Content-Disposition", "attachment; filename=" + fileName);
                 }
-                content = BytesUtil.E(this.builder.ToString());
+                content = BytesUtil.Utf8Bytes(this.builder.ToString());
                 skip = context.aqn == null;
                 if (!skip)
                 {

@@ -158,7 +158,7 @@ namespace FacebookConnector
 
         ByteStream stream = ResponseStream;
 
-        bytes = BytesUtil.E(Output.ToString());
+        bytes = BytesUtil.Utf8Bytes(Output.ToString());
 
         if (stream == null && context.aqn != null)
           stream = context.aqn;

@@ -408,10 +408,10 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The UTF-8 bytes of a text (E).</summary>
+	/// <summary>The UTF-8 bytes of a text (Utf8Bytes).</summary>
 	internal static class BytesUtil
 	{
-		public static byte[] E(string value)
+		public static byte[] Utf8Bytes(string value)
 		{
 			return Encoding.UTF8.GetBytes(value ?? "");
 		}
