@@ -12,7 +12,7 @@ internal ProviderConnection configuration;public ConfigurationSettings(ProviderC
 if(a.Equals("_hashcode")){
  result=configuration.instanceId;
  }
- else if(StringOps.V(a,ProviderConnection.ConnectionObjectKey)){
+ else if(StringOps.EqualsIgnoreCase(a,ProviderConnection.ConnectionObjectKey)){
  result=configuration.GetConnectionString(false);
  }
  else if(a.Equals("_defaultlocation")){result=configuration.GetProperty("Location");
@@ -22,22 +22,22 @@ if(a.Equals("_hashcode")){
  try {result=new PathHelper(configuration.ResolveCacheFilePath()).V();
  }catch(Exception){
  }}}
- else if(StringOps.V(a,"emptyvaluereadmode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"emptyvaluereadmode")){return
  configuration.emptyValueMode.GetReadModeName();
  }
- else if(StringOps.V(a,"emptyvalueupdatemode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"emptyvalueupdatemode")){return
  configuration.emptyValueMode.GetUpdateModeName();
  }
- else if(StringOps.V(a,"emptyvalueinsertmode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"emptyvalueinsertmode")){return
  configuration.emptyValueMode.GetInsertModeName();
  }
- else if(StringOps.V(a,"nullvaluereadmode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"nullvaluereadmode")){return
  configuration.nullValueMode.GetReadModeName();
  }
- else if(StringOps.V(a,"nullvalueupdatemode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"nullvalueupdatemode")){return
  configuration.nullValueMode.GetUpdateModeName();
  }
- else if(StringOps.V(a,"nullvalueinsertmode")){return
+ else if(StringOps.EqualsIgnoreCase(a,"nullvalueinsertmode")){return
  configuration.nullValueMode.GetInsertModeName();
  }
  else{
@@ -140,7 +140,7 @@ return
     // value collected for id. An index of 1 or less is treated as 1, and a suffix that isn't a
     // number throws from int.Parse. An index past the count throws only when more than one value
     // exists; with a single value, that value is always returned.
-    if(query.D!=null&&query.D.afg!=null){ColumnList<string> values=new ColumnList<string>();string column=a;int index=1;if((index=a.IndexOf('#'))>-1){column=StringOps.O(a,0,index);index=int.Parse(StringOps.s(a,index+1));}if(index<=1){index=1;}CollectValues(query.D.afg,parameters,column,values);if(values.i()==0){
+    if(query.D!=null&&query.D.afg!=null){ColumnList<string> values=new ColumnList<string>();string column=a;int index=1;if((index=a.IndexOf('#'))>-1){column=StringOps.Substring(a,0,index);index=int.Parse(StringOps.Substring(a,index+1));}if(index<=1){index=1;}CollectValues(query.D.afg,parameters,column,values);if(values.i()==0){
     return
     null;}else if(values.i()>1){
     if(index>values.i()){
@@ -155,7 +155,7 @@ return
    
    private void CollectValues(ColumnSource2 a,ColumnList<ParamSpec> b,string column,ColumnList<string> values) {
     if(a is ComparisonNode) {
-     ComparisonNode comparison=(ComparisonNode)(object)a;string name=comparison.a.t.ToLower();if(StringOps.V(column,name)) {
+     ComparisonNode comparison=(ComparisonNode)(object)a;string name=comparison.a.t.ToLower();if(StringOps.EqualsIgnoreCase(column,name)) {
      if(comparison.afw.k()) {
      // A parameter whose value is null contributes "" so positions still line up. An unknown
      // parameter contributes nothing.
@@ -308,7 +308,7 @@ return
    Cursor<global::ColumnInfo> columns=a.aat.q().K.k();
    // Returns true only when every compound column names a cached schema. The first unsupported one
    // resets the result to false and stops the scan.
-   try {while(((System.Collections.IEnumerator)columns).MoveNext()){global::ColumnInfo column=columns.Current;if(column is CompoundNode){string name=((CompoundNode)(object)column).K;bool found=false;string[] supported=OperationRegistry.CachedSchemas;int ii=0;for(;ii<supported.Length;ii++){string candidate=supported[ii];if(StringOps.V(candidate,name)){found=true;break;}}if(!found){bypass=false;break;}bypass=true;}}}
+   try {while(((System.Collections.IEnumerator)columns).MoveNext()){global::ColumnInfo column=columns.Current;if(column is CompoundNode){string name=((CompoundNode)(object)column).K;bool found=false;string[] supported=OperationRegistry.CachedSchemas;int ii=0;for(;ii<supported.Length;ii++){string candidate=supported[ii];if(StringOps.EqualsIgnoreCase(candidate,name)){found=true;break;}}if(!found){bypass=false;break;}bypass=true;}}}
    finally {if(columns!=null){((System.IDisposable)columns).Dispose();}}}return bypass;}public CommandResult FetchWithMode(int a, CommandContext context) {
     if(ShouldBypassCache(context)){return
      null;}

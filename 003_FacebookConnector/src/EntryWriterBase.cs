@@ -144,7 +144,7 @@ namespace FacebookConnector
         int pos = BaseUri.IndexOf(".rsc");
 
         if (pos > -1)
-          BaseUri = StringOps.O(BaseUri, 0, pos + 4) + "/";
+          BaseUri = StringOps.Substring(BaseUri, 0, pos + 4) + "/";
       }
 
       if (formatAsEntry && entryAttributes != null)
@@ -186,7 +186,7 @@ namespace FacebookConnector
       keyName = RequestParams.N("odata:key");
 
       if (keyName != null && keyName.IndexOf(':') > -1)
-        keyName = StringOps.s(keyName, keyName.IndexOf(':') + 1);
+        keyName = StringOps.Substring(keyName, keyName.IndexOf(':') + 1);
 
       container = RequestParams.N("odata:container");
     }
@@ -270,7 +270,7 @@ namespace FacebookConnector
 
     protected internal void SetLocationHeader (ExecutionContext context, string key)
     {
-      if (method != null && StringOps.V (method, "post"))
+      if (method != null && StringOps.EqualsIgnoreCase (method, "post"))
       {
         if (context.p("") != null)
         {

@@ -202,7 +202,7 @@ namespace FacebookConnector {
 			this.postData = data;
 			Boolean notFile = StringHelper.Df(data) || !data.StartsWith("file://");
 			if (!notFile) {
-				this.postData = StringHelper.E(StringOps.s(data, "file://".Length));
+				this.postData = StringHelper.E(StringOps.Substring(data, "file://".Length));
 			}
 		}
 
@@ -246,12 +246,12 @@ namespace FacebookConnector {
 			String result = "";
 			Boolean empty = contentType == null || !(contentType != "");
 			if (!empty) {
-				String[] parts = StringOps.h(contentType, ";");
+				String[] parts = StringOps.Split(contentType, ";");
 				for (int i = 0; i < parts.Length; i++) {
 					String part = parts[i].Trim();
 					Boolean notCharset = !part.ToLower().StartsWith("charset");
 					if (!notCharset) {
-						String[] pair = StringOps.h(part, "=");
+						String[] pair = StringOps.Split(part, "=");
 						Boolean invalid = !(pair.Length == 2);
 						if (!invalid) {
 							result = pair[1].Trim();
@@ -307,23 +307,23 @@ namespace FacebookConnector {
 			String kerberosToken = config.FP("kerberostoken");
 			Boolean flag = StringHelper.Df(authScheme);
 			if (!flag) {
-				flag = !StringOps.V(authScheme, "basic");
+				flag = !StringOps.EqualsIgnoreCase(authScheme, "basic");
 				if (!flag) {
 					this.request.X(0);
 				} else {
-					flag = !StringOps.V(authScheme, "digest");
+					flag = !StringOps.EqualsIgnoreCase(authScheme, "digest");
 					if (!flag) {
 						this.request.X(1);
 					} else {
-						flag = !StringOps.V(authScheme, "none");
+						flag = !StringOps.EqualsIgnoreCase(authScheme, "none");
 						if (!flag) {
 							this.request.X(3);
 						} else {
-							flag = !StringOps.V(authScheme, "ntlm");
+							flag = !StringOps.EqualsIgnoreCase(authScheme, "ntlm");
 							if (!flag) {
 								this.request.X(4);
 							} else {
-								flag = !StringOps.V(authScheme, "negotiate");
+								flag = !StringOps.EqualsIgnoreCase(authScheme, "negotiate");
 								if (!flag) {
 									this.request.X(5);
 								}
@@ -450,27 +450,27 @@ namespace FacebookConnector {
 				this.request.D(proxyServer, proxyPort);
 				flag = StringHelper.Df(proxyAuthScheme);
 				if (!flag) {
-					flag = !StringOps.V(proxyAuthScheme, "basic");
+					flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "basic");
 					if (!flag) {
 						this.request.mo(0);
 					} else {
-						flag = !StringOps.V(proxyAuthScheme, "digest");
+						flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "digest");
 						if (!flag) {
 							this.request.mo(1);
 						} else {
-							flag = !StringOps.V(proxyAuthScheme, "proprietary");
+							flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "proprietary");
 							if (!flag) {
 								this.request.mo(2);
 							} else {
-								flag = !StringOps.V(proxyAuthScheme, "none");
+								flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "none");
 								if (!flag) {
 									this.request.mo(3);
 								} else {
-									flag = !StringOps.V(proxyAuthScheme, "ntlm");
+									flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "ntlm");
 									if (!flag) {
 										this.request.mo(4);
 									} else {
-										flag = !StringOps.V(proxyAuthScheme, "negotiate");
+										flag = !StringOps.EqualsIgnoreCase(proxyAuthScheme, "negotiate");
 										if (!flag) {
 											this.request.mo(5);
 										}
@@ -497,19 +497,19 @@ namespace FacebookConnector {
 					this.request.mq("ProxyAuthorization=" + proxyAuthToken);
 				}
 
-				flag = !StringOps.V(proxySslType, "auto");
+				flag = !StringOps.EqualsIgnoreCase(proxySslType, "auto");
 				if (!flag) {
 					this.request.mI(0);
 				} else {
-					flag = !StringOps.V(proxySslType, "always");
+					flag = !StringOps.EqualsIgnoreCase(proxySslType, "always");
 					if (!flag) {
 						this.request.mI(1);
 					} else {
-						flag = !StringOps.V(proxySslType, "never");
+						flag = !StringOps.EqualsIgnoreCase(proxySslType, "never");
 						if (!flag) {
 							this.request.mI(2);
 						} else {
-							flag = !StringOps.V(proxySslType, "tunnel");
+							flag = !StringOps.EqualsIgnoreCase(proxySslType, "tunnel");
 							if (!flag) {
 								this.request.mI(3);
 							}
@@ -542,19 +542,19 @@ namespace FacebookConnector {
 					this.request.y(firewallPassword);
 				}
 
-				flag = !StringOps.V(firewallType, "none");
+				flag = !StringOps.EqualsIgnoreCase(firewallType, "none");
 				if (!flag) {
 					this.request.t(0);
 				} else {
-					flag = !StringOps.V(firewallType, "tunnel");
+					flag = !StringOps.EqualsIgnoreCase(firewallType, "tunnel");
 					if (!flag) {
 						this.request.t(1);
 					} else {
-						flag = !StringOps.V(firewallType, "socks4");
+						flag = !StringOps.EqualsIgnoreCase(firewallType, "socks4");
 						if (!flag) {
 							this.request.t(2);
 						} else {
-							flag = !StringOps.V(firewallType, "socks5");
+							flag = !StringOps.EqualsIgnoreCase(firewallType, "socks5");
 							if (!flag) {
 								this.request.t(3);
 							}
@@ -631,7 +631,7 @@ namespace FacebookConnector {
 			if (!flag) {
 				for (int i = 0; i < cookieKeys.Length; i++) {
 					String cookieKey = cookieKeys[i];
-					this.request.h(StringOps.s(cookieKey, 7), config.FP(cookieKey));
+					this.request.h(StringOps.Substring(cookieKey, 7), config.FP(cookieKey));
 				}
 			}
 
@@ -658,10 +658,10 @@ namespace FacebookConnector {
 				cookies = new CaseInsensitiveMap();
 				responseHeaders = new CaseInsensitiveMap();
 				this.request.mr(url);
-				flag = !StringOps.V(method, "post");
+				flag = !StringOps.EqualsIgnoreCase(method, "post");
 				if (!flag) {
 					String mode = postMode;
-					flag = StringHelper.Df(mode) || !StringOps.V(mode, "querystring");
+					flag = StringHelper.Df(mode) || !StringOps.EqualsIgnoreCase(mode, "querystring");
 					if (!flag) {
 						method = "get";
 						this.request.mr(url + "?" + BuildQueryString(formParameters));
@@ -696,25 +696,25 @@ namespace FacebookConnector {
 					body = StringHelper.Dm(this.postData, charset);
 				}
 
-				flag = !StringOps.V(method, "patch");
+				flag = !StringOps.EqualsIgnoreCase(method, "patch");
 				if (!flag) {
 					this.request.mm("PATCH");
 					this.request.mg(body);
 				} else {
-					flag = !StringOps.V(method, "put");
+					flag = !StringOps.EqualsIgnoreCase(method, "put");
 					if (!flag) {
 						this.request.mm("PUT");
 						this.request.mg(body);
 					} else {
-						flag = !StringOps.V(method, "post");
+						flag = !StringOps.EqualsIgnoreCase(method, "post");
 						if (!flag) {
 							String mode = postMode;
-							flag = !StringOps.V(mode, "querystring");
+							flag = !StringOps.EqualsIgnoreCase(mode, "querystring");
 							if (!flag) {
 								this.request.mr(url + "?" + BuildQueryString(formParameters));
 								this.request.mm("GET");
 							} else {
-								flag = !StringOps.V(mode, "multipartformdata");
+								flag = !StringOps.EqualsIgnoreCase(mode, "multipartformdata");
 								if (!flag) {
 									flag = !StringHelper.Df(boundary);
 									if (!flag) {
@@ -757,17 +757,17 @@ namespace FacebookConnector {
 								}
 							}
 						} else {
-							flag = !StringOps.V(method, "get");
+							flag = !StringOps.EqualsIgnoreCase(method, "get");
 							if (!flag) {
 								this.request.mw(queryData);
 								this.request.mm("GET");
 								this.request.mg(body);
 							} else {
-								flag = !StringOps.V(method, "delete");
+								flag = !StringOps.EqualsIgnoreCase(method, "delete");
 								if (!flag) {
 									this.request.mm("DELETE");
 								} else {
-									flag = !StringOps.V(method, "upload");
+									flag = !StringOps.EqualsIgnoreCase(method, "upload");
 									if (!flag) {
 										flag = !StringHelper.Df(boundary);
 										if (!flag) {
@@ -820,15 +820,15 @@ namespace FacebookConnector {
 						requestLog.D(level, format, logArgs);
 					}
 
-					flag = !StringOps.V(method, "get");
+					flag = !StringOps.EqualsIgnoreCase(method, "get");
 					if (!flag) {
 						this.request.mt(this.request.i());
 					} else {
-						flag = !StringOps.V(method, "head");
+						flag = !StringOps.EqualsIgnoreCase(method, "head");
 						if (!flag) {
 							this.request.mA(this.request.i());
 						} else {
-							flag = !StringOps.V(method, "put");
+							flag = !StringOps.EqualsIgnoreCase(method, "put");
 							if (!flag) {
 								this.request.my(this.request.i());
 							} else {
@@ -843,9 +843,9 @@ namespace FacebookConnector {
 						String line = headerLines[i];
 						flag = line.IndexOf(": ") <= -1;
 						if (!flag) {
-							String value = StringOps.s(line, line.IndexOf(": ") + 2);
-							line = StringOps.O(line, 0, line.IndexOf(": "));
-							flag = StringOps.V(line, "Set-Cookie");
+							String value = StringOps.Substring(line, line.IndexOf(": ") + 2);
+							line = StringOps.Substring(line, 0, line.IndexOf(": "));
+							flag = StringOps.EqualsIgnoreCase(line, "Set-Cookie");
 							if (!flag) {
 								responseHeaders.y(line.ToLower(), value);
 							}
@@ -1063,7 +1063,7 @@ namespace FacebookConnector {
 														flag = !settings[i].ToLower().StartsWith("validatehttpmethod=");
 														if (!flag) {
 															var expectedMethod = settings[i].Substring(19);
-															flag = StringOps.V(expectedMethod, method);
+															flag = StringOps.EqualsIgnoreCase(expectedMethod, method);
 															if (!flag) {
 																throw new HttpClientException("The submitted method does not match the expected method. Submitted " + method + ". Expected " + expectedMethod + ".");
 															}
@@ -1123,8 +1123,8 @@ namespace FacebookConnector {
 				for (int i = headersStart - 1; i < headersEnd; i++) {
 					String headerLine = lines[i];
 					try {
-						String name = StringOps.O(headerLine, 0, headerLine.IndexOf(": "));
-						String value = StringOps.s(headerLine, headerLine.IndexOf(": ") + 2);
+						String name = StringOps.Substring(headerLine, 0, headerLine.IndexOf(": "));
+						String value = StringOps.Substring(headerLine, headerLine.IndexOf(": ") + 2);
 						responseHeaders.y(name.ToLower(), value);
 					} catch (Exception) {
 						throw new HttpClientException("There is a problem with the test. Please make sure the ResponseHeaders are specified properly.");

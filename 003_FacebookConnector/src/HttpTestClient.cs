@@ -114,13 +114,13 @@ namespace FacebookConnector
 						}else if (lineset[li].ToLower().StartsWith("validateurl=")) {
 							string validurl = lineset[li].Substring(12);
 							// The URL comparison is exact and case-sensitive. The method
-							// comparison below goes through StringOps.V instead.
+							// comparison below goes through StringOps.EqualsIgnoreCase instead.
 							if (!validurl.Equals(this.requestUrl)) {
 								throw new HttpClientException("The submitted url does not match the expected url.\r\nSubmitted " + this.requestUrl + ".\r\nExpected " + validurl);
 							}
 						}else if (lineset[li].ToLower().StartsWith("validatehttpmethod=")) {
 							string validmethod = lineset[li].Substring(19);
-							if (!StringOps.V(validmethod, this.method)) {
+							if (!StringOps.EqualsIgnoreCase(validmethod, this.method)) {
 								throw new HttpClientException("The submitted method does not match the expected method. Submitted " + this.method + ". Expected " + validmethod + ".");
 							}
 						}
@@ -164,8 +164,8 @@ namespace FacebookConnector
 						try {
 							// Each scripted header line must contain ": ". Keys are stored
 							// lower-cased, the same way Execute stores real response headers.
-							string hkey = StringOps.O(hval, 0, hval.IndexOf(": "));
-							string hvalue = StringOps.s(hval, hval.IndexOf(": ") + 2);
+							string hkey = StringOps.Substring(hval, 0, hval.IndexOf(": "));
+							string hvalue = StringOps.Substring(hval, hval.IndexOf(": ") + 2);
 							this.responseParams.y(hkey.ToLower(), hvalue);
 						}
 						catch (System.Exception ex) {
@@ -392,15 +392,15 @@ namespace FacebookConnector
 			httpClient.mr(requestUrl);
 
 			if (!StringHelper.Df(userAgent)) {
-				if (StringOps.V(userAgent, "basic")) {
+				if (StringOps.EqualsIgnoreCase(userAgent, "basic")) {
 					httpClient.X(0);
-				} else if (StringOps.V(userAgent, "digest")) {
+				} else if (StringOps.EqualsIgnoreCase(userAgent, "digest")) {
 					httpClient.X(1);
-				}else if (StringOps.V(userAgent, "none")) {
+				}else if (StringOps.EqualsIgnoreCase(userAgent, "none")) {
 					httpClient.X(3);
-				}else if (StringOps.V(userAgent, "ntlm")) {
+				}else if (StringOps.EqualsIgnoreCase(userAgent, "ntlm")) {
 					httpClient.X(4);
-				}else if (StringOps.V(userAgent, "negotiate")) {
+				}else if (StringOps.EqualsIgnoreCase(userAgent, "negotiate")) {
 					httpClient.X(5);
 				}
 			}
@@ -409,10 +409,10 @@ namespace FacebookConnector
 				httpClient.mq("KerberosSPN=\"" + referer + "\"");
 			}
 			
-			if (StringOps.V(method, "post")) {
+			if (StringOps.EqualsIgnoreCase(method, "post")) {
 				// A POST with the querystring kind is sent as GET with the parameters appended to
 				// the URL. The same rewrite happens again in the POST branch below.
-				if (!StringHelper.Df(requestKind) && StringOps.V(requestKind, "querystring")) {
+				if (!StringHelper.Df(requestKind) && StringOps.EqualsIgnoreCase(requestKind, "querystring")) {
 					this.method = "get";
 					httpClient.mr(requestUrl + "?" + base.BuildQueryString(this.postParams));
 				}
@@ -495,17 +495,17 @@ namespace FacebookConnector
 				httpClient.D(charset, this.timeout);
 				string proxyAuth = ProxyPassword();
 				if (!StringHelper.Df(proxyAuth)) {
-					if (StringOps.V(proxyAuth, "basic")) {
+					if (StringOps.EqualsIgnoreCase(proxyAuth, "basic")) {
 						httpClient.mo(0);
-					} else if (StringOps.V(proxyAuth, "digest")) {
+					} else if (StringOps.EqualsIgnoreCase(proxyAuth, "digest")) {
 						httpClient.mo(1);
-					}else if (StringOps.V(proxyAuth, "proprietary")) {
+					}else if (StringOps.EqualsIgnoreCase(proxyAuth, "proprietary")) {
 						httpClient.mo(2);
-					}else if (StringOps.V(proxyAuth, "none")) {
+					}else if (StringOps.EqualsIgnoreCase(proxyAuth, "none")) {
 						httpClient.mo(3);
-					}else if (StringOps.V(proxyAuth, "ntlm")) {
+					}else if (StringOps.EqualsIgnoreCase(proxyAuth, "ntlm")) {
 						httpClient.mo(4);
-					}else if (StringOps.V(proxyAuth, "negotiate")) {
+					}else if (StringOps.EqualsIgnoreCase(proxyAuth, "negotiate")) {
 						httpClient.mo(5);
 					}
 				}
@@ -524,13 +524,13 @@ namespace FacebookConnector
 				}
 				
 				string proxySsl = ProxyMode();
-				if (StringOps.V(proxySsl, "auto")) {
+				if (StringOps.EqualsIgnoreCase(proxySsl, "auto")) {
 					httpClient.mI(0);
-				} else if (StringOps.V(proxySsl, "always")) {
+				} else if (StringOps.EqualsIgnoreCase(proxySsl, "always")) {
 					httpClient.mI(1);
-				}else if (StringOps.V(proxySsl, "never")) {
+				}else if (StringOps.EqualsIgnoreCase(proxySsl, "never")) {
 					httpClient.mI(2);
-				}else if (StringOps.V(proxySsl, "tunnel")) {
+				}else if (StringOps.EqualsIgnoreCase(proxySsl, "tunnel")) {
 					httpClient.mI(3);
 				}
 			}
@@ -550,13 +550,13 @@ namespace FacebookConnector
 				}
 				
 				string firewallType = Boundary();
-				if (StringOps.V(firewallType, "none")) {
+				if (StringOps.EqualsIgnoreCase(firewallType, "none")) {
 					httpClient.t(0);
-				} else if (StringOps.V(firewallType, "tunnel")) {
+				} else if (StringOps.EqualsIgnoreCase(firewallType, "tunnel")) {
 					httpClient.t(1);
-				}else if (StringOps.V(firewallType, "socks4")) {
+				}else if (StringOps.EqualsIgnoreCase(firewallType, "socks4")) {
 					httpClient.t(2);
-				}else if (StringOps.V(firewallType, "socks5")) {
+				}else if (StringOps.EqualsIgnoreCase(firewallType, "socks5")) {
 					httpClient.t(3);
 				}
 			}
@@ -564,21 +564,21 @@ namespace FacebookConnector
 			// Encoded once here. PATCH, PUT and plain POST send it as it is, while the multipart
 			// branches replace it.
 			byte[] postData = StringHelper.Dm(this.filePath, this.encodingName);
-			if (StringOps.V(this.method, "patch")) {
+			if (StringOps.EqualsIgnoreCase(this.method, "patch")) {
 				httpClient.mm("PATCH");
 				httpClient.q(this.outputFile);
 				httpClient.mg(postData);
-			}else if (StringOps.V(this.method, "put")) {
+			}else if (StringOps.EqualsIgnoreCase(this.method, "put")) {
 				httpClient.mm("PUT");
 				httpClient.q(this.outputFile);
 				httpClient.mg(postData);
-			}else if (StringOps.V(method, "post")) {
+			}else if (StringOps.EqualsIgnoreCase(method, "post")) {
 				httpClient.q(this.outputFile);
 				
-				if (StringOps.V(this.requestKind, "querystring")) {
+				if (StringOps.EqualsIgnoreCase(this.requestKind, "querystring")) {
 					httpClient.mr(requestUrl + "?" + base.BuildQueryString(this.postParams));
 					httpClient.mm("GET");
-				}else if ( StringOps.V(this.requestKind, "multipartformdata") ) {
+				}else if ( StringOps.EqualsIgnoreCase(this.requestKind, "multipartformdata") ) {
 					//Multipart form data for post
 					if (StringHelper.Df(this.errorMessage)) {
 						this.CreateBoundary();
@@ -619,11 +619,11 @@ namespace FacebookConnector
 					
 					httpClient.mg(postData);
 				}
-			}else if (StringOps.V(this.method, "get")) {
+			}else if (StringOps.EqualsIgnoreCase(this.method, "get")) {
 				httpClient.mm("GET");
-			}else if (StringOps.V(this.method, "delete")) {
+			}else if (StringOps.EqualsIgnoreCase(this.method, "delete")) {
 				httpClient.mm("DELETE");
-			}else if (StringOps.V(this.method, "upload")) {
+			}else if (StringOps.EqualsIgnoreCase(this.method, "upload")) {
 				if (StringHelper.Df(this.errorMessage)) {
 					this.CreateBoundary();
 				}
@@ -665,11 +665,11 @@ namespace FacebookConnector
 
 				// GET, HEAD and PUT have their own calls. Every other verb goes through the
 				// general call after its method string has been set above.
-				if (StringOps.V(this.method, "get")) {
+				if (StringOps.EqualsIgnoreCase(this.method, "get")) {
 					httpClient.mt(httpClient.i());
-				}else if (StringOps.V(this.method, "head")) {
+				}else if (StringOps.EqualsIgnoreCase(this.method, "head")) {
 					httpClient.mA(httpClient.i());
-				}else if (StringOps.V(this.method, "put")) {
+				}else if (StringOps.EqualsIgnoreCase(this.method, "put")) {
 					httpClient.my(httpClient.i());
 				}else {
 					httpClient.mv(httpClient.i());
@@ -686,10 +686,10 @@ namespace FacebookConnector
 					// responseParams because cookies arrive separately through AddCookie into
 					// responseHeaders.
 					if (line.IndexOf(": ") > -1) {
-						string headerValue = StringOps.s(line, line.IndexOf(": ") + 2);
-						line = StringOps.O(line, 0, line.IndexOf(": "));
+						string headerValue = StringOps.Substring(line, line.IndexOf(": ") + 2);
+						line = StringOps.Substring(line, 0, line.IndexOf(": "));
 
-						if (!StringOps.V(line, "Set-Cookie")) {
+						if (!StringOps.EqualsIgnoreCase(line, "Set-Cookie")) {
 							responseParams.y(line.ToLower(), headerValue);
 						}
 					}
@@ -775,12 +775,12 @@ namespace FacebookConnector
 			// pieces around "=" gives "".
 			string result = "";
 			if (contentTypeValue != null && contentTypeValue != "") {
-				string[] parts = StringOps.h(contentTypeValue, ";");
+				string[] parts = StringOps.Split(contentTypeValue, ";");
 
 				for(int i = 0; i < parts.Length; i++) {
 					string part = parts[i].Trim();
 					if (part.ToLower().StartsWith("charset")) {
-						string[] pair = StringOps.h(part, "=");
+						string[] pair = StringOps.Split(part, "=");
 						if (pair.Length == 2) {
 							result = pair[1].Trim();
 							break;

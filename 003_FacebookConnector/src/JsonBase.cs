@@ -209,7 +209,7 @@ namespace FacebookConnector {
 			}
 			if (path.EndsWith("/")) {
 				// Drop the trailing slash so "/json/data/" and "/json/data" map to the same key.
-				path = StringOps.O(path, 0, path.Length - 1);
+				path = StringOps.Substring(path, 0, path.Length - 1);
 			}
 			// Collapse "[0]" segments: a lone first index is dropped unless it sits next to
 			// another index. For example, "/json/data[0]/name" becomes "/json/data/name", while
@@ -218,7 +218,7 @@ namespace FacebookConnector {
 			int position = path.IndexOf("[0]");
 			result.X(0);
 			while (position > 0) {
-				result.Fg(StringOps.O(path, start, position));
+				result.Fg(StringOps.Substring(path, start, position));
 				bool dropIndex;
 				// With keepTrailingIndex set, a "[0]" at the very end is kept, so column maps can
 				// target the first item of an array explicitly.
@@ -234,7 +234,7 @@ namespace FacebookConnector {
 				start = position + 3;
 				position = path.IndexOf("[0]", start);
 				if (position < 0) {
-					result.Fg(StringOps.s(path, start));
+					result.Fg(StringOps.Substring(path, start));
 				}
 			}
 			if (result.D() > 0) {
@@ -345,7 +345,7 @@ namespace FacebookConnector {
 			string path = "/";
 			if (HasArrayRoot) {
 				if (ObjectRootPath.Length <= ElementPathBuffer.D()) {
-					path = StringOps.D(ElementPathBuffer, ArrayRootPath.Length + 1);
+					path = StringOps.CharAt(ElementPathBuffer, ArrayRootPath.Length + 1);
 				}
 			} else if (IsInsideArray) {
 				string current = CurrentPathBuffer.ToString();
@@ -354,14 +354,14 @@ namespace FacebookConnector {
 				// Outside any array root, or when the path ends in a slash, the name stays "/",
 				// which becomes a single separator.
 				if (lastSlash > rootSlash && lastSlash != current.Length - 1) {
-					path = StringOps.s(current, rootSlash + 1);
-					path = StringOps.s(path, path.IndexOf('/') + 1);
+					path = StringOps.Substring(current, rootSlash + 1);
+					path = StringOps.Substring(path, path.IndexOf('/') + 1);
 					if (stripLeadingIndexes) {
 						// Strips leading index segments, so "[0]/x" becomes "x".
 						while (path.IndexOf('[') == 0) {
-							path = StringOps.s(path, path.IndexOf(']') + 1);
+							path = StringOps.Substring(path, path.IndexOf(']') + 1);
 							if (path.IndexOf('/') == 0) {
-								path = StringOps.s(path, 1);
+								path = StringOps.Substring(path, 1);
 							}
 						}
 					}
@@ -383,7 +383,7 @@ namespace FacebookConnector {
 		}
 		public string Unquote(string value) {
 			if (value.Length >= 2 && value[0] == '"' && value[value.Length - 1] == '"') {
-				return StringOps.O(value, 1, value.Length - 1);
+				return StringOps.Substring(value, 1, value.Length - 1);
 			}
 			return value;
 		}
@@ -567,7 +567,7 @@ namespace FacebookConnector {
 				if (ValueBuffer.D() > 0 && (token.Equals("{") || token.Equals("["))) {
 					string column = BuildColumnName();
 					if (ArrayIndexing && CurrentPathBuffer.R(CurrentPathBuffer.D() - 1) == ']') {
-						column = StringOps.O(column, 0, column.LastIndexOf(separator));
+						column = StringOps.Substring(column, 0, column.LastIndexOf(separator));
 					}
 					SetColumn(column, ValueBuffer.ToString());
 				}
@@ -783,7 +783,7 @@ namespace FacebookConnector {
 								if (parentIndex > 0) {
 									IndexBuffer.X(0);
 									IndexBuffer.Fg(separator).Fg((object)parentIndex);
-									column = StringOps.O(column, 0, column.Length - IndexBuffer.D());
+									column = StringOps.Substring(column, 0, column.Length - IndexBuffer.D());
 								}
 							}
 						}
@@ -895,7 +895,7 @@ namespace FacebookConnector {
 		/// </summary>
 		private void PadColumn(ColumnInfo node, string column) {
 			if (HasArrayRoot) {
-				if (CurrentPathBuffer.ToString().Equals(ObjectRootPath + "/" + StringOps.s(column, column.IndexOf(separator) + 1))) {
+				if (CurrentPathBuffer.ToString().Equals(ObjectRootPath + "/" + StringOps.Substring(column, column.IndexOf(separator) + 1))) {
 					return;
 				}
 			} else {

@@ -105,11 +105,11 @@ namespace FacebookConnector {
         }
         
         private string CloseObject(StringAppender builder) {
-            if (StringOps.D(builder, builder.D() - 1).Equals(",")) {
+            if (StringOps.CharAt(builder, builder.D() - 1).Equals(",")) {
                 builder.V(builder.D() - 1, builder.D());
             }
             
-            if (!StringOps.D(builder, builder.D() - 1).Equals("}")) {
+            if (!StringOps.CharAt(builder, builder.D() - 1).Equals("}")) {
                 builder.Fg("}");
             }
 

@@ -344,7 +344,7 @@ namespace FacebookConnector
 		}
 		public FacebookDate GetMinDate()
 		{
-			if (StringOps.V(ReplicationColumn, "*"))
+			if (StringOps.EqualsIgnoreCase(ReplicationColumn, "*"))
 			{
 				return null;
 			}
@@ -588,7 +588,7 @@ namespace FacebookConnector
 				// A "*" replication column means no configured time column exists in the source.
 				// In that case the whole table is copied with no WHERE clause and without the key
 				// check or delete detection.
-				if (!(StringOps.V(ReplicationColumn, "*")))
+				if (!(StringOps.EqualsIgnoreCase(ReplicationColumn, "*")))
 				{
 					ValidatePrimaryKeys();
 					if (exists)

@@ -446,7 +446,7 @@ namespace FacebookConnector {
             }
 
             if (value.StartsWith("file://")) {
-                filePath = StringHelper.E(StringOps.s(value, 7));
+                filePath = StringHelper.E(StringOps.Substring(value, 7));
             } else {
                 filePath = value;
             }

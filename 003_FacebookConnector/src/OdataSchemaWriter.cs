@@ -33,7 +33,7 @@ namespace FacebookConnector
                     skip = index <= -1;
                     if (!skip)
                     {
-                        serviceUrl = StringOps.O(serviceUrl, 0, index) + "api.rsc/";
+                        serviceUrl = StringOps.Substring(serviceUrl, 0, index) + "api.rsc/";
                     }
                 }
                 appName = row.N("odata:appname");

@@ -252,7 +252,7 @@ namespace FacebookConnector
 		private String ResolveFilter(string name, ResultGroup group) {
 			String toret;
 
-			if (StringOps.V(name, "FBStartUpdatedTime")) {
+			if (StringOps.EqualsIgnoreCase(name, "FBStartUpdatedTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
@@ -260,7 +260,7 @@ namespace FacebookConnector
 				}
 
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBEndUpdatedTime")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBEndUpdatedTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
@@ -268,7 +268,7 @@ namespace FacebookConnector
 				}
 
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBStartCreatedTime")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBStartCreatedTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
@@ -276,14 +276,14 @@ namespace FacebookConnector
 				}
 
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBEndCreatedTime")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBEndCreatedTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
 					AppendEndCreatedTime(group.Query.q().afg, value, group.Resolvers);
 				}
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBStartEventTime")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBStartEventTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
@@ -291,7 +291,7 @@ namespace FacebookConnector
 				}
 
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBEndEventTime")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBEndEventTime")) {
 				StringAppender value = new StringAppender();
 
 				if ((group.Query != null && group.Query.q() != null && group.Query.q().afg != null)) {
@@ -299,7 +299,7 @@ namespace FacebookConnector
 				}
 
 				toret = value.ToString();
-			} else if (StringOps.V(name, "FBSelect")) {
+			} else if (StringOps.EqualsIgnoreCase(name, "FBSelect")) {
 				ColumnList<ColumnInfo> columns = group.Records;
 				StringAppender value = new StringAppender();
 

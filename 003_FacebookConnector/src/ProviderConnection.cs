@@ -138,7 +138,7 @@ namespace FacebookConnector {
         if (size != null && size.Length > 0) {
           maxlength = int.Parse(v);
         }
-        if (maxlength <= 0 && StringOps.V(datatype, "string")) {
+        if (maxlength <= 0 && StringOps.EqualsIgnoreCase(datatype, "string")) {
           v = GetDefaultColumnSize().ToString();
         }
       } catch (Exception) {
@@ -334,7 +334,7 @@ namespace FacebookConnector {
     /// </summary>
     public string GetRootLocation() {
       string schemaName = GetSchemaName();
-      if (StringOps.V(schemaName, "Facebook")) {
+      if (StringOps.EqualsIgnoreCase(schemaName, "Facebook")) {
         return GetLocation();
       }
       return StringHelper.L(GetLocation(), schemaName);
@@ -469,7 +469,7 @@ namespace FacebookConnector {
     }
 
     private int ParseOptionValue(string formattedIntKeyValue) {
-      string[] keyvals = StringOps.h(formattedIntKeyValue, "=");
+      string[] keyvals = StringOps.Split(formattedIntKeyValue, "=");
       int retint = -1;
       try {
         retint = StringHelper.DX(keyvals[1]);
@@ -517,19 +517,19 @@ namespace FacebookConnector {
       string cacheOptions = properties.t("cacheoptions");
       if (cacheOptions != null && cacheOptions.Length > 0) {
         cacheOptions = StringHelper.f(cacheOptions, "\\s+", "");
-        string[] optionList = StringOps.h(cacheOptions, ",");
+        string[] optionList = StringOps.Split(cacheOptions, ",");
         foreach (string option in optionList) {
-          if (StringOps.V(option, "AutoCommit")) {
+          if (StringOps.EqualsIgnoreCase(option, "AutoCommit")) {
             options.SetReady(true);
-          } else if (StringOps.V(option, "AutoTruncateStrings")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "AutoTruncateStrings")) {
             options.SetEnabled(true);
-          } else if (StringOps.V(option, "AlterSchema")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "AlterSchema")) {
             options.SetPaused(true);
-          } else if (StringOps.V(option, "WithTruncate")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "WithTruncate")) {
             options.SetClosed(true);
-          } else if (StringOps.V(option, "DropExisting")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "DropExisting")) {
             options.SetFlagged(true);
-          } else if (StringOps.V(option, "ColumnNameIncludeVowels")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "ColumnNameIncludeVowels")) {
             options.SetVisible(true);
           } else if (option.StartsWith("ColumnNameMaxSize")) {
             options.SetRetryCount(ParseOptionValue(option));
@@ -537,17 +537,17 @@ namespace FacebookConnector {
             options.SetBatchSize(ParseOptionValue(option));
           } else if (option.StartsWith("TransactionSize")) {
             options.SetCommitInterval(ParseOptionValue(option));
-          } else if (StringOps.V(option, "EnforcePrimaryKeys")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "EnforcePrimaryKeys")) {
             options.SetAutoCommit(true);
-          } else if (StringOps.V(option, "ReplaceInvalidDatesWithNull")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "ReplaceInvalidDatesWithNull")) {
             options.SetLocked(true);
-          } else if (StringOps.V(option, "StoresUppercaseIdentifiers")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "StoresUppercaseIdentifiers")) {
             options.SetDirty(true);
-          } else if (StringOps.V(option, "StoresLowercaseIdentifiers")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "StoresLowercaseIdentifiers")) {
             options.SetCommitted(true);
-          } else if (StringOps.V(option, "ContinueOnError")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "ContinueOnError")) {
             options.SetMode(true);
-          } else if (StringOps.V(option, "TEMP") || StringOps.V(option, "TEMPORARY") || option.Equals("UseTempTable")) {
+          } else if (StringOps.EqualsIgnoreCase(option, "TEMP") || StringOps.EqualsIgnoreCase(option, "TEMPORARY") || option.Equals("UseTempTable")) {
             options.SetEmpty(true);
           }
         }
@@ -654,7 +654,7 @@ namespace FacebookConnector {
         }
         endIndex--;
       }
-      content = StringOps.O(content, startIndex, endIndex + 1).Replace("\r\n", "\n").Replace("\n", ";");
+      content = StringOps.Substring(content, startIndex, endIndex + 1).Replace("\r\n", "\n").Replace("\n", ";");
       CaseInsensitiveMap parse = TypeMapper.c(content);
       KeyEnumerator config = parse.C();
       while (config.Fu()) {
@@ -682,7 +682,7 @@ namespace FacebookConnector {
               defaultValue = "";
             }
             if (name.StartsWith("option:")) {
-              OperationRegistry.DefaultConnection.g(StringOps.s(name, "option:".Length) + "=" + defaultValue);
+              OperationRegistry.DefaultConnection.g(StringOps.Substring(name, "option:".Length) + "=" + defaultValue);
             }
             if (!properties.ContainsKey(name)) {
               properties.o(name, defaultValue);
@@ -704,7 +704,7 @@ namespace FacebookConnector {
           while (cursor.MoveNext()) {
             ColumnInfo infoItem = cursor.Current;
             string type = infoItem.FP("info:type");
-            if (type != null && StringOps.V(type, "input")) {
+            if (type != null && StringOps.EqualsIgnoreCase(type, "input")) {
               inputs.Add(infoItem);
             }
           }
@@ -1113,7 +1113,7 @@ namespace FacebookConnector {
           continue;
         }
         if (name.EndsWith("#")) {
-          name = StringOps.O(name, 0, name.Length - 1);
+          name = StringOps.Substring(name, 0, name.Length - 1);
           isList = "true";
         }
         string datatype = item.FP("info:datatype");
@@ -1307,10 +1307,10 @@ namespace FacebookConnector {
     public static string CombineSchemaPath(string catalog, string name) {
       string v;
       if (catalog.EndsWith("/")) {
-        catalog = StringOps.O(catalog, 0, catalog.Length - 1);
+        catalog = StringOps.Substring(catalog, 0, catalog.Length - 1);
       }
       if (catalog.EndsWith("db.rsc")) {
-        catalog = StringOps.O(catalog, 0, catalog.Length - "db.rsc".Length);
+        catalog = StringOps.Substring(catalog, 0, catalog.Length - "db.rsc".Length);
       }
       if (name.StartsWith("/")) {
         v = catalog + name;
@@ -1463,7 +1463,7 @@ namespace FacebookConnector {
     /// </summary>
     private string FormatSqlValue(object value, string datatype) {
       string text = value == null ? "NULL" : value.ToString();
-      if (!(StringHelper.Df(text) || StringOps.V(text, "NULL"))) {
+      if (!(StringHelper.Df(text) || StringOps.EqualsIgnoreCase(text, "NULL"))) {
         if (StringHelper.Df(datatype)) {
           datatype = "string";
         } else {
@@ -1592,7 +1592,7 @@ namespace FacebookConnector {
       if (index == -1) {
         return "";
       }
-      return StringOps.O(fileName, index, fileName.Length);
+      return StringOps.Substring(fileName, index, fileName.Length);
     }
 
     private bool IsReplicationLogEnabled() {
@@ -1770,7 +1770,7 @@ namespace FacebookConnector {
       while (propertyKeys.Fu()) {
         string propertyKey = (string)propertyKeys.Fm();
         if (propertyKey.ToLower().StartsWith("pseudo:")) {
-          string pseudoColumnName = StringOps.s(propertyKey, "pseudo:".Length);
+          string pseudoColumnName = StringOps.Substring(propertyKey, "pseudo:".Length);
           Session.q().Fc(pseudoColumnName, properties.t(propertyKey));
         }
       }
@@ -2298,7 +2298,7 @@ namespace FacebookConnector {
         return ObjectKind.View;
       }
       if (!methods.Contains(",")) {
-        if (StringOps.V(methods, "GET")) {
+        if (StringOps.EqualsIgnoreCase(methods, "GET")) {
           return ObjectKind.View;
         }
         throw ErrorFactory.s("ConnectionException", "Invalid method {0} found in the script.", new object[] { methods });
@@ -2856,7 +2856,7 @@ namespace FacebookConnector {
       this.LoadDynamicProperties();
       string cacheProvider = GetCacheProvider();
       string cacheConnection = this.GetCacheConnectionString();
-      if (!(StringOps.V(cacheProvider, "Community.CsharpSqlite.SQLiteClient.SqliteConnection") || !StringHelper.Df(cacheConnection))) {
+      if (!(StringOps.EqualsIgnoreCase(cacheProvider, "Community.CsharpSqlite.SQLiteClient.SqliteConnection") || !StringHelper.Df(cacheConnection))) {
         throw ErrorFactory.s("ConnectionException", "The Cache Connection property was not set.", new object[0]);
       }
       if (!StringHelper.Df(cacheConnection)) {
@@ -3001,19 +3001,19 @@ namespace FacebookConnector {
       if (!(value != null && value.Length > 0)) {
         return mode;
       }
-      if (StringOps.V(value, "MySQL")) {
+      if (StringOps.EqualsIgnoreCase(value, "MySQL")) {
         return CacheMode.MySQL;
       }
-      if (StringOps.V(value, "SQLServer")) {
+      if (StringOps.EqualsIgnoreCase(value, "SQLServer")) {
         return CacheMode.SQLServer;
       }
-      if (StringOps.V(value, "Oracle")) {
+      if (StringOps.EqualsIgnoreCase(value, "Oracle")) {
         return CacheMode.Oracle;
       }
-      if (StringOps.V(value, "PostgreSQL")) {
+      if (StringOps.EqualsIgnoreCase(value, "PostgreSQL")) {
         return CacheMode.PostgreSQL;
       }
-      if (StringOps.V(value, "Generic")) {
+      if (StringOps.EqualsIgnoreCase(value, "Generic")) {
         return CacheMode.Generic;
       }
       throw ErrorFactory.s("ConnectionException", "The value for Cache DB Type was not recognized: [{0}]. Possible values are 'MySQL', 'SQLServer', 'Oracle' and 'Generic'.", new object[] { value });
@@ -3114,7 +3114,7 @@ namespace FacebookConnector {
       if (StringHelper.Df(lastResultsKey) || lastResults == null || lastResults.i() <= 0) {
         return new ColumnList<ColumnInfo>();
       }
-      if (!(key != null && !key.Equals("") && !StringOps.V(key, lastResultsKey))) {
+      if (!(key != null && !key.Equals("") && !StringOps.EqualsIgnoreCase(key, lastResultsKey))) {
         if (!(GetVerbosity() < 5 || StringHelper.Df(GetLogFile()))) {
           try {
             string text = "";
@@ -3343,7 +3343,7 @@ namespace FacebookConnector {
             procedureName = procedureName.ToUpper();
           }
         }
-        if (StringHelper.Df(procname) || StringOps.V(procname, procedureName)) {
+        if (StringHelper.Df(procname) || StringOps.EqualsIgnoreCase(procname, procedureName)) {
           ColumnInfo procedure = ColumnMapper.S(this.GetCatalogName(), GetSchemaName(), procedureName);
           results.Add(procedure);
         }
@@ -3361,7 +3361,7 @@ namespace FacebookConnector {
         if (direction == null) {
           continue;
         }
-        if (!StringOps.V(direction, "INPUT")) {
+        if (!StringOps.EqualsIgnoreCase(direction, "INPUT")) {
           continue;
         }
         string parameterName = definition.FP("info:name");

@@ -38,7 +38,7 @@ namespace FacebookConnector{internal class RetrieveInsightsOperation: RecordPage
  {throw ErrorMessages.CreateError("RetrieveInsightsException",
  "You must be using your own Facebook App to create and retrieve App Insights. Specify the OAuthClientId and OAuthClientSecret connection properties.");}
  }private int DetermineQueryType(ColumnInfo resource,ActionContext engine){string table=resource.FP
- ("Table");int val=0;if(StringOps.V(table,"Insights")){if(!StringHelper.Df(engine.Bm("ID"))){
+ ("Table");int val=0;if(StringOps.EqualsIgnoreCase(table,"Insights")){if(!StringHelper.Df(engine.Bm("ID"))){
  val=2;}else{if(!StringHelper.Df(TargetValue))val=1;else{
  throw ErrorMessages.CreateError("RetrieveInsightsException",
  "Either an Id or a target must be specified to retrieve Insights.");}}}

@@ -83,12 +83,12 @@ namespace FacebookConnector
 
           if (pos != -1)
           {
-            prefix = StringOps.O (key, 0, pos);
+            prefix = StringOps.Substring (key, 0, pos);
 
-            key = StringOps.s (key, pos + 1);
+            key = StringOps.Substring (key, pos + 1);
           }
 
-          if (StringOps.V (key, "title"))
+          if (StringOps.EqualsIgnoreCase (key, "title"))
           {
             found = true;
             break;
@@ -200,7 +200,7 @@ namespace FacebookConnector
        int pos = link.IndexOf (".rsc");
 
        if (pos > -1)
-        link = StringOps.O (link, 0, pos + 4) + "/";
+        link = StringOps.Substring (link, 0, pos + 4) + "/";
      }
 
      WriteServiceHeader (title, link);

@@ -12,15 +12,15 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 
-				if (StringOps.V(name, "attr")) {
+				if (StringOps.EqualsIgnoreCase(name, "attr")) {
 					this.apf = new ValueExpression(value, g);
 				}
-				else if (StringOps.V(name, "item")) {
+				else if (StringOps.EqualsIgnoreCase(name, "item")) {
 					this.b = new ValueExpression(value, g);
 				}
-				else if (StringOps.V(name, "action")) {
+				else if (StringOps.EqualsIgnoreCase(name, "action")) {
 					this.y = value;
-				} else if (StringOps.V(name, "value")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "value")) {
 					this.valueExpression = new ValueExpression(value, g);
 				}
 				else {
@@ -50,7 +50,7 @@ namespace FacebookConnector {
 				string value = this.valueExpression.y(context);
 				// Only an empty string or "false", in any case, counts as false; any other value,
 				// including "0", runs the children.
-				bool isFalse = (value.Equals("") || StringOps.V(value, "false"));
+				bool isFalse = (value.Equals("") || StringOps.EqualsIgnoreCase(value, "false"));
 				if (!isFalse) {
 					// A true value runs each child element that has a script element attached;
 					// children without one are skipped.
@@ -81,15 +81,15 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 				
-				if (StringOps.V(name, "attr")) {
+				if (StringOps.EqualsIgnoreCase(name, "attr")) {
 					this.apf = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "action")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "action")) {
 					this.y = value;
-				} else if (StringOps.V(name, "item")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "item")) {
 					this.b = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "value")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "value")) {
 					this.aph = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "case")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "case")) {
 					this.caseMode = value;
 				} else {
 					throw new TagException("mirorel:equals", "Unknown attribute " + name + ".", g);
@@ -122,12 +122,12 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 
-				if (StringOps.V(name, "attr")) {
+				if (StringOps.EqualsIgnoreCase(name, "attr")) {
 					this.apf = new ValueExpression(value, g);
 				}
-				else if (StringOps.V(name, "action")) {
+				else if (StringOps.EqualsIgnoreCase(name, "action")) {
 					this.y = value;
-				} else if (StringOps.V(name, "item")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "item")) {
 					this.b = new ValueExpression(value, g);
 				} else {
 					throw new TagException("mirorel:notnull", "Unknown attribute " + name + ".", g);
@@ -152,13 +152,13 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 
-				if (StringOps.V(name, "attr")) {
+				if (StringOps.EqualsIgnoreCase(name, "attr")) {
 					this.apf = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "value")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "value")) {
 					this.aph = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "item")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "item")) {
 					this.b = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "action")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "action")) {
 					this.y = value;
 				} else {
 					throw new TagException("mirorel:notequals", "Unknown attribute " + name + ".", g);
@@ -182,11 +182,11 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 
-				if (StringOps.V(name, "attr")) {
+				if (StringOps.EqualsIgnoreCase(name, "attr")) {
 					this.apf = new ValueExpression(value, g);
-				} else if (StringOps.V(name, "action")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "action")) {
 					this.y = value;
-				} else if (StringOps.V(name, "item")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "item")) {
 					this.b = new ValueExpression(value, g);
 				} else {
 					throw new TagException("mirorel:notexist", "Unknown attribute " + name + ".", g);
@@ -216,12 +216,12 @@ namespace FacebookConnector {
 				string name = attribute.G();
 				string value = attribute.L();
 
-				if (StringOps.V(name, "lib")) {
+				if (StringOps.EqualsIgnoreCase(name, "lib")) {
 					this.lib = new ValueExpression(value, this.Context);
 
-				} else if (StringOps.V(name, "prefix")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "prefix")) {
 					this.prefix = new ValueExpression(value, this.Context);
-				} else if (StringOps.V(name, "ns")) {
+				} else if (StringOps.EqualsIgnoreCase(name, "ns")) {
 					this.ns = new ValueExpression(value, this.Context);
 				}
 				else {

@@ -53,7 +53,7 @@ namespace FacebookConnector
 			if (equals < 0)
 			{
 				string name = setting.Trim();
-				if (StringOps.V(name, "SentHeaders")) return sentHeaders;
+				if (StringOps.EqualsIgnoreCase(name, "SentHeaders")) return sentHeaders;
 				return settings[name] as string ?? "";
 			}
 			settings[setting.Substring(0, equals).Trim()] = setting.Substring(equals + 1).Trim().Trim('"');
@@ -234,7 +234,7 @@ namespace FacebookConnector
 				case "user-agent": web.UserAgent = value; break;
 				case "host": web.Host = value; break;
 				case "expect": web.Expect = value; break;
-				case "connection": if (StringOps.V(value, "close")) web.KeepAlive = false; break;
+				case "connection": if (StringOps.EqualsIgnoreCase(value, "close")) web.KeepAlive = false; break;
 				case "if-modified-since": web.IfModifiedSince = DateTime.Parse(value, CultureInfo.InvariantCulture); break;
 				case "content-length": break;
 				default: web.Headers[name] = value; break;

@@ -368,32 +368,32 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>String helpers: O is Substring(start, end), s Substring(start), V equality without case.</summary>
+	/// <summary>String helpers: Substring(start, end), Substring(start), EqualsIgnoreCase is equality without case.</summary>
 	internal static class StringOps
 	{
-		public static string O(string value, int start, int end)
+		public static string Substring(string value, int start, int end)
 		{
 			return value.Substring(start, end - start);
 		}
 
-		public static string s(string value, int start)
+		public static string Substring(string value, int start)
 		{
 			return value.Substring(start);
 		}
 
-		public static bool V(string a, string b)
+		public static bool EqualsIgnoreCase(string a, string b)
 		{
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 
-		/// <summary>A text split at each separator (h).</summary>
-		public static string[] h(string value, string separator)
+		/// <summary>A text split at each separator (Split).</summary>
+		public static string[] Split(string value, string separator)
 		{
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
 		}
 
-		/// <summary>The character at a place of a text builder, as a string (D).</summary>
-		public static string D(StringAppender text, int index)
+		/// <summary>The character at a place of a text builder, as a string (CharAt).</summary>
+		public static string CharAt(StringAppender text, int index)
 		{
 			return text.CharAt(index).ToString();
 		}
