@@ -33,13 +33,13 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartRowIndex(Util.YD(StringHelper.L(part, counter), 0));
+                    SetStartRowIndex(Util.YD(StringHelper.SubstringFrom(part, counter), 0));
                     SetStartColumnLetters(token);
                 }
                 else {
                     // Skips the leading R, reads the row digits, then skips one separator
                     // character (C) before reading the column digits.
-                    part = StringHelper.L(part, 1);
+                    part = StringHelper.SubstringFrom(part, 1);
                     token = "";
                     counter = 0;
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
@@ -64,11 +64,11 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndRowIndex(Util.YD(StringHelper.L(part, counter), 0));
+                    SetEndRowIndex(Util.YD(StringHelper.SubstringFrom(part, counter), 0));
                     SetEndColumnLetters(token);
                 }
                 else {
-                    part = StringHelper.L(part, 1);
+                    part = StringHelper.SubstringFrom(part, 1);
                     token = "";
                     counter = 0;
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
@@ -97,7 +97,7 @@ namespace GoogleSheets {
                     found = found + part[x];
                 }
             }
-            if (StringHelper.K(found, "RC")) return true;
+            if (StringHelper.EqualsIgnoreCase(found, "RC")) return true;
             else return false;
         }
         /// <summary>

@@ -46,8 +46,8 @@ namespace GoogleSheets
 			// null; the defaults listed in the description are not applied here.
 			scopetype = BuildAclEntryXml(Util.YI(role, "").ToLower(), scope, Util.YI(type, "").ToLower());
 			// The id is cut at its last slash; for an input with no slash, LastIndexOf returns -1
-			// and the result depends on how StringHelper.L handles that.
-			string parentid = StringHelper.L(id, id.LastIndexOf("/"));
+			// and the result depends on how StringHelper.SubstringFrom handles that.
+			string parentid = StringHelper.SubstringFrom(id, id.LastIndexOf("/"));
 			uri = uri + parentid + "/acl";
 			// The query string is appended last, after "/acl", so the feed path stays intact.
 			if(!sendemails)

@@ -30,7 +30,7 @@ namespace GoogleSheets
 				
 			// The title is the text after the last slash of the aclid, used only for the status
 			// message.
-			titleValue = Util.fi(StringHelper.L(aclid, aclid.LastIndexOf("/") + 1));
+			titleValue = Util.fi(StringHelper.SubstringFrom(aclid, aclid.LastIndexOf("/") + 1));
 			
 			// there should be no need to urlencode the aclid
 			uri = aclid;

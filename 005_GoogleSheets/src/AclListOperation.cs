@@ -34,7 +34,7 @@ namespace GoogleSheets
 				throw ApiErrorFactory.j("DocsACLListException", "The Id must be specified.");
 			
 			// we need just the resource id for the feed
-			string parentId = StringHelper.L(id, id.LastIndexOf("/"));
+			string parentId = StringHelper.SubstringFrom(id, id.LastIndexOf("/"));
 			
 			uri = uri + parentId + "/acl";
 			// use GET

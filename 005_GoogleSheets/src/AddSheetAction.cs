@@ -63,12 +63,12 @@ namespace GoogleSheets {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenColumnCount");
          }
          string sSheetType = olEContext.HY("sheetType");
-         // Matching is done by StringHelper.K and the matched value is then written out as GRID or
+         // Matching is done by StringHelper.EqualsIgnoreCase and the matched value is then written out as GRID or
          // OBJECT; any other text is rejected.
          if (!Util.fY(sSheetType)) {
-            if (StringHelper.K(sSheetType, "GRID")) {
+            if (StringHelper.EqualsIgnoreCase(sSheetType, "GRID")) {
                sSheetType = "GRID";
-            } else if (StringHelper.K(sSheetType, "OBJECT")) {
+            } else if (StringHelper.EqualsIgnoreCase(sSheetType, "OBJECT")) {
                sSheetType = "OBJECT";
             }
             else {

@@ -34,7 +34,7 @@ string id = context.HY("id");
 string name = context.HY("name");
 
 if( !Util.fY(feedLink) ) feedUrl = feedLink;
-else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
 else if( !Util.fY(name)){
 	feedUrl = FindContentSource(context, authToken);
 	if (Util.fY(feedUrl)) 

@@ -54,7 +54,7 @@ namespace GoogleSheets {
 							Item row=rowEnumerator.Current;
 							string type=row.Hr("info:type");
 							// Only columns of type data or input are kept.
-							if(type!=null&&(StringHelper.K(type,"data")||StringHelper.K(type,"input"))) {
+							if(type!=null&&(StringHelper.EqualsIgnoreCase(type,"data")||StringHelper.EqualsIgnoreCase(type,"input"))) {
 								ColumnDescriptor column=new ColumnDescriptor(row.Hr("info:name"));
 								ReadColumnInfo(row,column);
 								columns.Add(column);

@@ -34,7 +34,7 @@ namespace GoogleSheets {
 			missing = Util.fY(request.Hr("authmode"));
 			if (!missing) {
 				string authMode = request.Hr("authmode");
-				missing = !StringHelper.K(authMode, "APP");
+				missing = !StringHelper.EqualsIgnoreCase(authMode, "APP");
 				if (!missing) {
 					request.YT("access_type", "OFFLINE");
 				}

@@ -103,7 +103,7 @@ namespace GoogleSheets {
             if (Home.GetSchemaValue().ToLower().Equals(lower) || Home.GetLabel().ToLower().Equals(lower)) { result = Home; }
             else if (Work.GetSchemaValue().ToLower().Equals(lower) || Work.GetLabel().ToLower().Equals(lower)) { result = Work; }
             else if (Other.GetSchemaValue().ToLower().Equals(lower) || Other.GetLabel().ToLower().Equals(lower)) { result = Other; }
-            else if (lower.StartsWith(SchemaPrefix)) { result = new EmailAddressType(StringHelper.L(value, SchemaPrefix.Length), true); }
+            else if (lower.StartsWith(SchemaPrefix)) { result = new EmailAddressType(StringHelper.SubstringFrom(value, SchemaPrefix.Length), true); }
             else { result = new EmailAddressType(value, true); }
             return result;
         }
@@ -138,7 +138,7 @@ namespace GoogleSheets {
             else if (Icq.GetSchemaValue().ToLower().Equals(lower) || Icq.GetLabel().ToLower().Equals(lower)) { result = Icq; }
             else if (Jabber.GetSchemaValue().ToLower().Equals(lower) || Jabber.GetLabel().ToLower().Equals(lower)) { result = Jabber; }
             else if (Qq.GetSchemaValue().ToLower().Equals(lower) || Qq.GetLabel().ToLower().Equals(lower)) { result = Qq; }
-            else if (lower.StartsWith(SchemaPrefix)) { result = new ImProtocol(StringHelper.L(value, SchemaPrefix.Length), true); }
+            else if (lower.StartsWith(SchemaPrefix)) { result = new ImProtocol(StringHelper.SubstringFrom(value, SchemaPrefix.Length), true); }
             else { result = new ImProtocol(value, true); }
             return result;
         }
@@ -173,7 +173,7 @@ namespace GoogleSheets {
             else if (Work.GetSchemaValue().ToLower().Equals(lower) || Work.GetLabel().ToLower().Equals(lower)) { result = Work; }
             else if (Pager.GetSchemaValue().ToLower().Equals(lower) || Pager.GetLabel().ToLower().Equals(lower)) { result = Pager; }
             else if (GoogleVoice.GetSchemaValue().ToLower().Equals(lower) || GoogleVoice.GetLabel().ToLower().Equals(lower) || lower.Equals("googlevoice")) { result = GoogleVoice; }
-            else if (lower.StartsWith(SchemaPrefix)) { result = new PhoneNumberType(StringHelper.L(value, SchemaPrefix.Length), true); }
+            else if (lower.StartsWith(SchemaPrefix)) { result = new PhoneNumberType(StringHelper.SubstringFrom(value, SchemaPrefix.Length), true); }
             else { result = new PhoneNumberType(value, true); }
             return result;
         }

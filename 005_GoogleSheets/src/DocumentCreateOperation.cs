@@ -42,7 +42,7 @@ namespace GoogleSheets
 			{
 				// For a full URL only the part after the last slash is kept; a bare id such as
 				// "folder:abc" is used as is.
-				folderid = folderid.Contains("/")  ?  StringHelper.L(folderid, folderid.LastIndexOf("/"))  :  folderid;
+				folderid = folderid.Contains("/")  ?  StringHelper.SubstringFrom(folderid, folderid.LastIndexOf("/"))  :  folderid;
 				uri = uri + "/" + folderid + "/contents";
 			}
 			else if(!Util.fY(foldername))

@@ -75,11 +75,11 @@ namespace GoogleSheets {
         // What kind of proxy authentication should we use?
         string authScheme = Config.HY("");
         if(!Util.fY(authScheme)) {
-          if(StringHelper.K(authScheme, "basic")) { Connection.Rh(0);
-          } else if(StringHelper.K(authScheme, "digest")) { Connection.Rh(1);
-          } else if(StringHelper.K(authScheme, "proprietary")) { Connection.Rh(2);
-          } else if(StringHelper.K(authScheme, "none")) { Connection.Rh(3);
-          } else if(StringHelper.K(authScheme, "ntlm")) { Connection.Rh(4);
+          if(StringHelper.EqualsIgnoreCase(authScheme, "basic")) { Connection.Rh(0);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "digest")) { Connection.Rh(1);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "proprietary")) { Connection.Rh(2);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "none")) { Connection.Rh(3);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "ntlm")) { Connection.Rh(4);
           }
         }
 
@@ -100,10 +100,10 @@ namespace GoogleSheets {
 
         // What kind of SSL do we want to use?
         String sslType = Config.HY("proxy_ssltype");
-        if(StringHelper.K(sslType,"auto")) { Connection.RP(0);
-        } else if(StringHelper.K(sslType,"always")) { Connection.RP(1);
-        } else if(StringHelper.K(sslType,"never")) { Connection.RP(2);
-        } else if(StringHelper.K(sslType,"tunnel")) { Connection.RP(3);
+        if(StringHelper.EqualsIgnoreCase(sslType,"auto")) { Connection.RP(0);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"always")) { Connection.RP(1);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"never")) { Connection.RP(2);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"tunnel")) { Connection.RP(3);
         }
       }
 
@@ -121,10 +121,10 @@ namespace GoogleSheets {
         }
 
         String firewallType = Config.HY("firewall_type");
-        if(StringHelper.K(firewallType,"none")) { Connection.v(0);
-        } else if(StringHelper.K(firewallType,"tunnel")) { Connection.v(1);
-        } else if(StringHelper.K(firewallType,"socks4")) { Connection.v(2);
-        } else if(StringHelper.K(firewallType,"socks5")) { Connection.v(3);
+        if(StringHelper.EqualsIgnoreCase(firewallType,"none")) { Connection.v(0);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"tunnel")) { Connection.v(1);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks4")) { Connection.v(2);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks5")) { Connection.v(3);
         }
       }
 
@@ -344,16 +344,16 @@ namespace GoogleSheets {
       Connection.y();
 
       string role  = Util.YI(context.HY("Role"),"");
-      if(StringHelper.K(role,"READER")) {
+      if(StringHelper.EqualsIgnoreCase(role,"READER")) {
         Connection.p(itemIndex, 0);
-      } else if(StringHelper.K(role,"WRITER")) {
+      } else if(StringHelper.EqualsIgnoreCase(role,"WRITER")) {
         Connection.p(itemIndex, 1);
-      } else if(StringHelper.K(role,"OWNER")) {
+      } else if(StringHelper.EqualsIgnoreCase(role,"OWNER")) {
         Connection.p(itemIndex, 2);
         Connection.yU("transferOwnership", "true");
-      } else if(StringHelper.K(role,"COMMENTER")) {
+      } else if(StringHelper.EqualsIgnoreCase(role,"COMMENTER")) {
         Connection.p(itemIndex, 3);
-      } else if(StringHelper.K(role,"ORGANIZER")) {
+      } else if(StringHelper.EqualsIgnoreCase(role,"ORGANIZER")) {
         Connection.p(itemIndex, 4);
       }
 
@@ -363,14 +363,14 @@ namespace GoogleSheets {
       }
 
       string ptype = Util.YI(context.HY("Type"), "");
-      if(StringHelper.K(ptype,"USER")) {
+      if(StringHelper.EqualsIgnoreCase(ptype,"USER")) {
         Connection.v(itemIndex, 0);
-      } else if(StringHelper.K(ptype,"GROUP")) {
+      } else if(StringHelper.EqualsIgnoreCase(ptype,"GROUP")) {
         Connection.v(itemIndex, 1);
-      } else if(StringHelper.K(ptype,"DOMAIN")) {
+      } else if(StringHelper.EqualsIgnoreCase(ptype,"DOMAIN")) {
         Connection.v(itemIndex, 2);
         Connection.y(itemIndex, discover);
-      } else if(StringHelper.K(ptype,"ANYONE")) {
+      } else if(StringHelper.EqualsIgnoreCase(ptype,"ANYONE")) {
         Connection.v(itemIndex, 3);
         Connection.y(itemIndex, discover);
       }
@@ -751,7 +751,7 @@ namespace GoogleSheets {
       if(!Util.fY(context.HY("LocalFile"))) {
         connection.q(context.HY("LocalFile"));
       } else if(!Util.fY(context.HY("FileData"))) {
-        connection.E(StringHelper.K(context.HY("Encoding"), "NONE") ? TextCodec.RK(context.HY("FileData")) : TextCodec.DecodeBase64(context.HY("FileData")));
+        connection.E(StringHelper.EqualsIgnoreCase(context.HY("Encoding"), "NONE") ? TextCodec.RK(context.HY("FileData")) : TextCodec.DecodeBase64(context.HY("FileData")));
       }
     }
   }

@@ -768,7 +768,7 @@ namespace GoogleSheets
             if (!doorExpression)
             {
                 id = currentOperationState.HY("id");
-                editlink = Util.fi(StringHelper.L(id, id.LastIndexOf("/") + 1));
+                editlink = Util.fi(StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1));
                 return editlink;
             }
             key = GetAuthToken(currentOperationState, DocumentKindTerm);

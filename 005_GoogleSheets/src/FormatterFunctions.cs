@@ -587,7 +587,7 @@ namespace GoogleSheets{
 			// the end appends. For example, index 99 on "abc" with "X" gives "abcX".
 			i = Math.Min(i, info.Length);
 			string val = args[1];
-			string accum = StringHelper.Substring(info,0,i) + val + StringHelper.L(info,i);
+			string accum = StringHelper.Substring(info,0,i) + val + StringHelper.SubstringFrom(info,i);
 			return accum;
 		}
 	}

@@ -48,7 +48,7 @@ string id = context.HY("id");
 // also finds nothing, the empty result goes back so the caller can raise its own "not found" error.
 // Only DeleteWorksheet (returnId) takes id as a spreadsheet id; for the row operations it names a
 // worksheet.
-if ( returnId && Util.fY(feedUrl) && !Util.fY(id)) feedUrl = FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+if ( returnId && Util.fY(feedUrl) && !Util.fY(id)) feedUrl = FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
 if ( Util.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( Util.fY(feedUrl)) { return feedUrl;}}
 
 string response = this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");

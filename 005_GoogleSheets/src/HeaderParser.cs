@@ -27,12 +27,12 @@ namespace GoogleSheets
   /// </summary>
   internal static String ParseValue(String line) {
    if(line == null || line.Length == 0 || IsWhitespace(line[0])) {
-    return StringHelper.L(line, 0); }
+    return StringHelper.SubstringFrom(line, 0); }
    int index = line.IndexOf(": ");
    if(index != - 1) {
-    return StringHelper.L(line, index + 2); }
+    return StringHelper.SubstringFrom(line, index + 2); }
    index = line.IndexOf(':');
-   return index == - 1 ? "" : StringHelper.L(line, index + 1);}
+   return index == - 1 ? "" : StringHelper.SubstringFrom(line, index + 1);}
   public static void ParseHeadersQuietly(HeaderCollection target, String source) {
    ParseHeaders(target, source, (String[])null);}
   public static void ParseHeaders(HeaderCollection target, String source, String[] error) {
@@ -47,7 +47,7 @@ namespace GoogleSheets
      if(end == - 1) {
       int start = position;
       position = source.Length;
-      line += StringHelper.L(source, start);
+      line += StringHelper.SubstringFrom(source, start);
       break; }
      line += StringHelper.Substring(source, position, end);
      position = end + 2;
@@ -78,7 +78,7 @@ namespace GoogleSheets
     String name = StringHelper.Substring(line, 0, index ++).Trim();
     while(index < line.Length && IsWhitespace(line[index])) {
      index ++; }
-    String value = StringHelper.L(line, index).Trim();
+    String value = StringHelper.SubstringFrom(line, index).Trim();
     // An empty name, as in ": more", passes the value to the most recently added entry instead of
     // adding a new one.
     if(name.Length == 0) {
@@ -100,7 +100,7 @@ namespace GoogleSheets
    while(position < value.Length) {
     int end = value.IndexOf("\r\n", position);
     if(end < 0) {
-     result += StringHelper.L(value, position);
+     result += StringHelper.SubstringFrom(value, position);
      position = value.Length; }
     else {
      result += StringHelper.Substring(value, position, end);

@@ -36,7 +36,7 @@ namespace GoogleSheets {
         // Only the text after the last "/" of the id is used as the spreadsheet key. For example,
         // ".../spreadsheets/abc" becomes FeedsBaseUrl + "worksheets/abc/private/full". An id with
         // no "/" is used whole.
-        feedName = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+        feedName = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
       } else if (!Util.fY(name)) {
         // Looking up by name costs an extra request to find the spreadsheet's worksheets feed. An
         // empty result means no match was found.

@@ -61,7 +61,7 @@ namespace GoogleSheets
             }
             else if (!Util.fY(spreadsheetId))
             {
-                feedUrl = GoogleSheetsBase.FeedsBaseUrl + @"worksheets/" + StringHelper.L(spreadsheetId, spreadsheetId.LastIndexOf("/") + 1) + @"/private/full";
+                feedUrl = GoogleSheetsBase.FeedsBaseUrl + @"worksheets/" + StringHelper.SubstringFrom(spreadsheetId, spreadsheetId.LastIndexOf("/") + 1) + @"/private/full";
             }
             else
             {

@@ -46,7 +46,7 @@ internal class RssDataQuery
         String result;
         if (colon > -1)
         {
-            result = StringHelper.L(name, colon + 1);
+            result = StringHelper.SubstringFrom(name, colon + 1);
         }
         else
         {
@@ -128,7 +128,7 @@ internal class RssDataQuery
                         // compared without their prefix.
                         if (!stepFound && !Util.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
                         {
-                            localName = StringHelper.L(localName, localName.IndexOf(':') + 1);
+                            localName = StringHelper.SubstringFrom(localName, localName.IndexOf(':') + 1);
                         }
                         if (localName.Equals(step))
                         {
@@ -203,7 +203,7 @@ internal class RssDataQuery
                 String localName = GetNodeLocalName(child);
                 // A name that does not match is skipped before counting, so indexes stay
                 // contiguous among matching siblings.
-                if (!Util.fY(name) && !StringHelper.K(name, localName))
+                if (!Util.fY(name) && !StringHelper.EqualsIgnoreCase(name, localName))
                 {
                     continue;
                 }
@@ -240,7 +240,7 @@ internal class RssDataQuery
         String lastStep = path;
         if (path.StartsWith("/") && path.Length > 1)
         {
-            lastStep = StringHelper.L(path, path.LastIndexOf('/') + 1);
+            lastStep = StringHelper.SubstringFrom(path, path.LastIndexOf('/') + 1);
         }
         // The Length check over 2 rules out a step consisting only of brackets.
         int bracket = lastStep.IndexOf('[');
@@ -462,7 +462,7 @@ internal class RssDataQuery
         if (expression.IndexOf('/') == -1)
         {
             int at = expression.IndexOf('@');
-            expression = StringHelper.L(expression, at + 1);
+            expression = StringHelper.SubstringFrom(expression, at + 1);
             String[] parts = Util.KK(expression, ':');
             if (parts.Length > 1)
             {
@@ -539,12 +539,12 @@ internal class RssDataQuery
         }
         else
         {
-            String lastStep = StringHelper.L(expression, expression.LastIndexOf('/') + 1);
+            String lastStep = StringHelper.SubstringFrom(expression, expression.LastIndexOf('/') + 1);
             bool isAttribute = true;
             int at = lastStep.IndexOf('@');
             if (at > -1)
             {
-                attributeName = StringHelper.L(lastStep, at + 1);
+                attributeName = StringHelper.SubstringFrom(lastStep, at + 1);
                 // The attribute step is removed so that only the element part of the expression is
                 // expanded.
                 relativePath = StringHelper.Substring(relativePath, 0, relativePath.LastIndexOf('/'));
@@ -571,7 +571,7 @@ internal class RssDataQuery
             }
             if (relativePath.StartsWith("/"))
             {
-                relativePath = StringHelper.L(relativePath, 1);
+                relativePath = StringHelper.SubstringFrom(relativePath, 1);
             }
             String fullPath = path + "/" + relativePath;
             matches = ExpandPath(fullPath);
@@ -726,7 +726,7 @@ internal class RssDataQuery
         if (path.IndexOf("[@") > -1)
         {
             String basePath = StringHelper.Substring(path, 0, path.IndexOf("[@"));
-            name = StringHelper.L(path, path.IndexOf("[@") + 2);
+            name = StringHelper.SubstringFrom(path, path.IndexOf("[@") + 2);
             // Expects a quoted value: for "[@id='7']" the text after "=" skips the quote, giving
             // "7".
             String expected = StringHelper.Substring(name, name.IndexOf('=') + 2, name.IndexOf(']') - 1);
@@ -762,7 +762,7 @@ internal class RssDataQuery
                     namespacePrefix = parts[0];
                     if (namespacePrefix.StartsWith("@"))
                     {
-                        namespacePrefix = StringHelper.L(namespacePrefix, 1);
+                        namespacePrefix = StringHelper.SubstringFrom(namespacePrefix, 1);
                     }
                     name = parts[1];
                 }
@@ -816,7 +816,7 @@ internal class RssDataQuery
     }
     private String TrimLeadingMarker(String name)
     {
-        String result = name.StartsWith("@") || name.StartsWith("/") ? StringHelper.L(name, 1) : name;
+        String result = name.StartsWith("@") || name.StartsWith("/") ? StringHelper.SubstringFrom(name, 1) : name;
         return result;
     }
     /// <summary>
@@ -848,7 +848,7 @@ internal class RssDataQuery
         {
             String key = (String)keys.HQ();
             // Skipping four characters removes the "map:" prefix from the key.
-            if (name != null && key != null && name.ToLower().Equals(StringHelper.L(key, 4).ToLower()))
+            if (name != null && key != null && name.ToLower().Equals(StringHelper.SubstringFrom(key, 4).ToLower()))
             {
                 mapped = (String)mappings.O(key);
                 break;
@@ -905,7 +905,7 @@ internal class RssDataQuery
             try
             {
                 String basePath = StringHelper.Substring(path, 0, path.IndexOf("[@"));
-                String filterName = StringHelper.L(path, path.IndexOf("[@") + 2);
+                String filterName = StringHelper.SubstringFrom(path, path.IndexOf("[@") + 2);
                 String expected = StringHelper.Substring(filterName, filterName.IndexOf('=') + 2, filterName.IndexOf(']') - 1);
                 filterName = StringHelper.Substring(filterName, 0, filterName.IndexOf('='));
                 String[] previous = attributePaths;
@@ -966,7 +966,7 @@ internal class RssDataQuery
             {
                 int separator = path.LastIndexOf('/');
                 String parentPath = StringHelper.Substring(path, 0, separator);
-                String lastStep = StringHelper.L(path, separator + 1);
+                String lastStep = StringHelper.SubstringFrom(path, separator + 1);
                 SetCurrentPath(parentPath);
                 // Every node matching the last step writes its value, so several matches give
                 // several outputs.

@@ -143,11 +143,11 @@ namespace GoogleSheets
 			context.ar("ColumnName", sColumnName);
 			context.ar("TableName", this.tableName);
 			context.ar("other:internalname", column.GetName());
-			if (StringHelper.K(typeDetected, "unknown"))
+			if (StringHelper.EqualsIgnoreCase(typeDetected, "unknown"))
 			{
 				typeDetected = "string";
 			}
-			else if (StringHelper.K(typeDetected, "currency"))
+			else if (StringHelper.EqualsIgnoreCase(typeDetected, "currency"))
 			{
 				typeDetected = "decimal";
 				context.ar("other:iscurrency", "true");

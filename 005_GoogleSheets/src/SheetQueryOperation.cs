@@ -219,7 +219,7 @@ namespace GoogleSheets
                     string status = GetJsonValue("/json/", "status");
 
                     // Throw error if there is any
-                    if (StringHelper.K(status, "error"))
+                    if (StringHelper.EqualsIgnoreCase(status, "error"))
                     {
                         string message = GetJsonValue("/json/errors/[1]/", "message");
                         string detailedMessage = GetJsonValue("/json/errors/[1]/", "detailed_message");
@@ -333,7 +333,7 @@ namespace GoogleSheets
                     {
                         // Quote the key that follows the opening brackets
                         builder.bH(StringHelper.Substring(part, 0, i)).bH("\"").bH(StringHelper.Substring(part, i, colon)).bH("\"").bH(":");
-                        AppendQuotedKey(builder, StringHelper.L(part, colon + 1));
+                        AppendQuotedKey(builder, StringHelper.SubstringFrom(part, colon + 1));
                         break;
                     }
                 }

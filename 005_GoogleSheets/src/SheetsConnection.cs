@@ -364,7 +364,7 @@ namespace GoogleSheets
       if (!check)
       {
         //Use the user defined range.
-        string rangeText = StringHelper.L(TableName, (TableName.LastIndexOf("#") + 1));
+        string rangeText = StringHelper.SubstringFrom(TableName, (TableName.LastIndexOf("#") + 1));
         Range = new A1Range(rangeText);
         // LastIndexOf is used so that only the text after the last '#' becomes the range.
         TableName = StringHelper.Substring(TableName, 0, TableName.LastIndexOf("#"));
@@ -516,7 +516,7 @@ namespace GoogleSheets
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
-          ordinal = Util.YD(StringHelper.L(columnName, 1), -1);
+          ordinal = Util.YD(StringHelper.SubstringFrom(columnName, 1), -1);
         }
         else
         {

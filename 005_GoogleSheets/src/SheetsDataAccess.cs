@@ -126,7 +126,7 @@ namespace GoogleSheets {
 			List<SpParameterInfo> list = new List<SpParameterInfo>();
 			if (script == null) return list.ToArray();
 			foreach (Item row in new MetadataReader(connection, null).R(script)) {
-				if (!StringHelper.K(row.Hr("info:type"), "input")) continue;
+				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), "input")) continue;
 				string type = Util.YI(row.Hr("info:datatype"), "string");
 				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.Hr("info:name"), 1,
 					ColumnFactory.DataType(type), 2000, 0, true, Util.Ys(row.Hr("info:required"), false), type, row.Hr("info:description"), null));
@@ -150,7 +150,7 @@ namespace GoogleSheets {
 					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
 				// An input the procedure declares with a default and is not given takes its default.
 				foreach (Item declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
-					if (StringHelper.K(declared.Hr("info:type"), "input") && !Util.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
+					if (StringHelper.EqualsIgnoreCase(declared.Hr("info:type"), "input") && !Util.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
 			string table = query.GetStatement().GetTableName();
@@ -329,7 +329,7 @@ namespace GoogleSheets {
 				return list.ToArray();
 			}
 			foreach (Item row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
-				if (!StringHelper.K(row.Hr("info:type"), kind)) continue;
+				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
 				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
 				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), Util.YI(row.Hr("info:columnsize"), "-1"), list.Count,

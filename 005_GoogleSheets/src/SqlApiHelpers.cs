@@ -495,7 +495,7 @@ namespace GoogleSheets
 					flag = text.StartsWith("intconfig");
 					if (flag)
 					{
-						string propertyName = StringHelper.L(text, "IntConfig".Length);
+						string propertyName = StringHelper.SubstringFrom(text, "IntConfig".Length);
 						string connectionProperty2 = connection.GetConnectionProperty(text);
 						flag = (!Util.fY(propertyName) && !Util.fY(connectionProperty2));
 						if (flag)
@@ -595,7 +595,7 @@ namespace GoogleSheets
 					flag = (text.IndexOf('=') < text.Length - 1);
 					if (flag)
 					{
-						propertyValue = StringHelper.L(text, text.IndexOf('=') + 1);
+						propertyValue = StringHelper.SubstringFrom(text, text.IndexOf('=') + 1);
 					}
 					SqlApiHelpers.SetCookie(request, propertyName, propertyValue, i);
 				}

@@ -197,12 +197,12 @@ namespace GoogleSheets
           {
             reader.k();
             reader.S(serverCerts.ItemAt(i));
-            if (StringHelper.K(entry, reader.B()))
+            if (StringHelper.EqualsIgnoreCase(entry, reader.B()))
             {
               SslValidator.LogVerificationSuccess(logFile, trusted, serverCert, true);
               return true;
             }
-            else if (StringHelper.K(entry, reader.V()))
+            else if (StringHelper.EqualsIgnoreCase(entry, reader.V()))
             {
               SslValidator.LogVerificationSuccess(logFile, trusted, serverCert, true);
               return true;

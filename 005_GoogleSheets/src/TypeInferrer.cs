@@ -129,7 +129,7 @@ namespace GoogleSheets {
 
                 if (ch == 't' || ch == 'T' || ch == 'f' || ch == 'F') {
 
-                  if (value.Length <= 1 || StringHelper.K(value, "true") || StringHelper.K(value, "false")) {
+                  if (value.Length <= 1 || StringHelper.EqualsIgnoreCase(value, "true") || StringHelper.EqualsIgnoreCase(value, "false")) {
                     // do nothing
                   } else {
                     isBoolean = false;
@@ -429,9 +429,9 @@ namespace GoogleSheets {
 
       String lowered = typeName.ToLower();
 
-      // "string" matches through StringHelper.K, while the other names must match exactly. A name
+      // "string" matches through StringHelper.EqualsIgnoreCase, while the other names must match exactly. A name
       // that is not recognised gives "unknown".
-      if (StringHelper.K(lowered, "string")) {
+      if (StringHelper.EqualsIgnoreCase(lowered, "string")) {
         // do nothing
       } else if (lowered.Equals("int") || lowered.Equals("integer") || lowered.Equals("int32")) {
         isInteger = true;

@@ -157,7 +157,7 @@ namespace GoogleSheets
 
                         context.aG("Update " + result.GetValue("/feed/entry[" + entry + "]/batch:id", null), null);
 
-                        if (StringHelper.K(title, "error"))
+                        if (StringHelper.EqualsIgnoreCase(title, "error"))
                         {
                             throw new ApiException("googlesheetsupdate", "Unable to update one of the cells in the row. Error: " + reason);
                         }

@@ -121,7 +121,7 @@ namespace GoogleSheets {
 			}
 			string name = setting.Substring(0, eq).Trim();
 			string text = setting.Substring(eq + 1);
-			if (StringHelper.K(name, "TransferredRequest")) logRequest = StringHelper.K(text.Trim(), "On");
+			if (StringHelper.EqualsIgnoreCase(name, "TransferredRequest")) logRequest = StringHelper.EqualsIgnoreCase(text.Trim(), "On");
 			config[name] = text;
 			return "";
 		}
@@ -246,7 +246,7 @@ namespace GoogleSheets {
 		/// <summary>Creates a folder in the parents (comma separated) and gives its id.</summary>
 		public string yw(string name, string parentIds) {
 			if (Util.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
-			Draft draft = StringHelper.K(AT("IncludeFolderProperties"), "true") && drafts.Count > 0 ? drafts[0] : null;
+			Draft draft = StringHelper.EqualsIgnoreCase(AT("IncludeFolderProperties"), "true") && drafts.Count > 0 ? drafts[0] : null;
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
 			body.h("/json/mimeType", FolderType, CategoryCatalog<CategoryKind>.G);
@@ -509,7 +509,7 @@ namespace GoogleSheets {
 			request.Method = method;
 			if (timeout > 0) request.Timeout = timeout * 1000;
 			if (!Util.fY(AT("UserAgent"))) request.UserAgent = AT("UserAgent");
-			if (StringHelper.K(AT("KeepAlive"), "false")) request.KeepAlive = false;
+			if (StringHelper.EqualsIgnoreCase(AT("KeepAlive"), "false")) request.KeepAlive = false;
 			if (!Util.fY(authorization)) request.Headers[HttpRequestHeader.Authorization] = authorization;
 			request.Proxy = Proxy();
 			if (!Util.fY(AT("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = AT("ProxyAuthorization");

@@ -28,7 +28,7 @@ namespace GoogleSheets {
 		/// <summary>Whether the provider supports an operation (ProviderSettings.GetSupportedOperations names it).</summary>
 		public bool HasSupport(string operation) {
 			foreach (string item in ProviderSettings.GetSupportedOperations().Split(','))
-				if (StringHelper.K(item.Trim(), operation)) return true;
+				if (StringHelper.EqualsIgnoreCase(item.Trim(), operation)) return true;
 			return false;
 		}
 

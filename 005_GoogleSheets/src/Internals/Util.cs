@@ -278,11 +278,9 @@ namespace GoogleSheets {
 
 	/// <summary>Java-style substring and comparison helpers.</summary>
 	internal static class StringHelper {
-		public static bool K(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		/// <summary>The text from begin up to (not including) end.</summary>
 		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
-		public static string L(string value, int begin) { return value.Substring(begin); }
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
 		public static string q(TextBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
 		public static string[] m(string value, string separator) { return Util.KY(value, separator); }
