@@ -320,7 +320,7 @@ namespace GoogleSheets
 
           if (known)
           {
-            throw MessageFormatter.I("400", "The column [{0}] does not exist", new object[] { columnName });
+            throw MessageFormatter.CreateError("400", "The column [{0}] does not exist", new object[] { columnName });
           }
 
           //This particular column does not exist, so create it.

@@ -112,7 +112,7 @@ namespace GoogleSheets
 					// Types whose TypeCode is not listed, such as Char or Empty, throw instead of
 					// falling back to a default.
 					default:
-						throw new SystemException(MessageFormatter.g("Invalid data type", new object[0]));
+						throw new SystemException(MessageFormatter.Format("Invalid data type", new object[0]));
 				}
 			}
 			return dbType;
@@ -765,7 +765,7 @@ namespace GoogleSheets
 									string format = "Unable to bind the parameter: {0}.";
 									object[] array = new object[1];
 									array[0] = current.GetParameterName();
-									throw new ApiException(source, MessageFormatter.g(format, array));
+									throw new ApiException(source, MessageFormatter.Format(format, array));
 								}
 								current.UpdateValue(new SqlValue(queryParameter.GetDataType(), queryParameter.GetOriginalValue(), valueFormat));
 								num++;
@@ -786,7 +786,7 @@ namespace GoogleSheets
 								string format = "Unable to bind the parameter: {0}.";
 								object[] array = new object[1];
 								array[0] = current.GetParameterName();
-								throw new ApiException(source, MessageFormatter.g(format, array));
+								throw new ApiException(source, MessageFormatter.Format(format, array));
 							}
 							current.UpdateValue(new SqlValue(queryParameter.GetDataType(), queryParameter.GetOriginalValue(), valueFormat));
 						}
@@ -1008,7 +1008,7 @@ namespace GoogleSheets
 				string format = "The value {0} is not a valid integer.";
 				object[] array = new object[1];
 				array[0] = value;
-				throw new ApiException(source, MessageFormatter.g(format, array), ex);
+				throw new ApiException(source, MessageFormatter.Format(format, array), ex);
 			}
 			return result;
 		}
@@ -1220,7 +1220,7 @@ namespace GoogleSheets
 				string format = "A table could not be found that matches {0}.";
 				object[] array2 = new object[1];
 				array2[0] = table;
-				throw MessageFormatter.I(source, format, array2);
+				throw MessageFormatter.CreateError(source, format, array2);
 			}
 			return array;
 		}
@@ -1300,7 +1300,7 @@ namespace GoogleSheets
 				string format = "A table could not be found that matches {0}.";
 				object[] array = new object[1];
 				array[0] = table;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			flag = (tables.s(table) && views.s(table));
 			if (flag)
@@ -1309,7 +1309,7 @@ namespace GoogleSheets
 				string format = "Only one table was requested, yet information for multiple tables was returned when searching for {0}";
 				object[] array = new object[1];
 				array[0] = table;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			flag = tables.s(table);
 			TableInfo result;
@@ -1345,7 +1345,7 @@ namespace GoogleSheets
 				array[0] = columnName;
 				array[1] = columns.n(0);
 				array[2] = ex;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			result = columnInfo;
 			return result;

@@ -35,8 +35,7 @@ namespace GoogleSheets {
 		public static string Format(string format, params object[] args) {
 			return args == null || args.Length == 0 ? format : string.Format(CultureInfo.InvariantCulture, format, args);
 		}
-		public static string g(string format, params object[] args) { return Format(format, args); }
-		public static ApiException I(string code, string format, params object[] args) { return new ApiException(code, Format(format, args)); }
+		public static ApiException CreateError(string code, string format, params object[] args) { return new ApiException(code, Format(format, args)); }
 	}
 
 	/// <summary>Formats a message given to a public class.</summary>
