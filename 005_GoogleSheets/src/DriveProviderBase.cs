@@ -56,7 +56,7 @@ namespace GoogleSheets {
       }
 
       // Set the http timeout from the timeout property
-      int n = BoolParser.W(Config.HY("timeout"));
+      int n = BoolParser.ToInt(Config.HY("timeout"));
       if(n > 0) { Connection.Ak(n); }
 
       // Detect proxy settings, if indicated
@@ -112,7 +112,7 @@ namespace GoogleSheets {
       if(!Util.fY(firewallHost)) {
         Connection.u();
         Connection.C(firewallHost);
-        Connection.j(BoolParser.W(Config.HY("firewall_port")));
+        Connection.j(BoolParser.ToInt(Config.HY("firewall_port")));
 
         string firewallUser = Config.HY("firewall_user");
         if(!Util.fY(firewallUser)) {

@@ -29,15 +29,15 @@ namespace GoogleSheets
       // service default in place.
       if(!Util.fY(maxResults))
       {
-        // The input is passed through BoolParser.W and the result is turned back into text before
+        // The input is passed through BoolParser.ToInt and the result is turned back into text before
         // it is sent.
-        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+        queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
       if(!Util.fY(startIndex))
       {
-        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+        queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
@@ -77,8 +77,8 @@ namespace GoogleSheets
       string showDeleted=context.HY("showdeleted");
       if(!Util.fY(showDeleted))
       {
-        // The value is normalized through BoolParser.g before it goes into the query.
-        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+        // The value is normalized through BoolParser.IsTrue before it goes into the query.
+        queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
       // append the query params to the feed url

@@ -37,16 +37,16 @@ namespace GoogleSheets
       ObjectMap queryParams=new ObjectMap();
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
-      // BoolParser.W and are sent as text.
+      // BoolParser.ToInt and are sent as text.
       if(!Util.fY(maxResults))
       {
-        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+        queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
       if(!Util.fY(startIndex))
       {
-        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+        queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
@@ -92,7 +92,7 @@ namespace GoogleSheets
       string showDeleted=context.HY("showdeleted");
       if(!Util.fY(showDeleted))
       {
-        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+        queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
       string query=context.HY("query");

@@ -680,7 +680,7 @@ internal class RssDataQuery
         {
             try
             {
-                this.outputAll = BoolParser.g(pair[1]);
+                this.outputAll = BoolParser.IsTrue(pair[1]);
             }
             catch (ApiException)
             {

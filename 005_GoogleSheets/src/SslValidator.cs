@@ -54,7 +54,7 @@ namespace GoogleSheets
 		  this.Config.ar("ssl:subject", this.subject);
 		  this.Config.ar("ssl:serialnum", this.serialNumber);				
 	  }
-	  if(!Util.fY(this.Config.HY("")) && BoolParser.g(this.Config.HY("")) && null != this.StatusCodes){
+	  if(!Util.fY(this.Config.HY("")) && BoolParser.IsTrue(this.Config.HY("")) && null != this.StatusCodes){
 		  int i = 0;
 		  for(;i < this.StatusCodes.R();i++){
 			  this.Config.ar("ssl:status#", (string)this.StatusCodes.s(i));
@@ -251,7 +251,7 @@ namespace GoogleSheets
 
     public void LogMessage(int level, string message) {
 	  try{
-			if(!Util.fY(this.Config.HY("showlog")) && BoolParser.g(this.Config.HY("showlog"))){
+			if(!Util.fY(this.Config.HY("showlog")) && BoolParser.IsTrue(this.Config.HY("showlog"))){
 				this.Config.ar("log#", message);
 			}
 		}catch(Exception){}

@@ -59,9 +59,9 @@ namespace GoogleSheets
               }
               flag = Util.fY(context.HY("firewall_port"));
               if (! flag) {
-                // firewall_port is parsed by BoolParser.R and cast to int; no range check is made
+                // firewall_port is parsed by BoolParser.ToLong and cast to int; no range check is made
                 // here.
-                session.B((int) BoolParser.R(context.HY("firewall_port")));
+                session.B((int) BoolParser.ToLong(context.HY("firewall_port")));
               }
               flag = Util.fY(context.HY("firewall_user"));
               if (! flag) {

@@ -328,16 +328,16 @@ namespace GoogleSheets {
 		public static long t() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
-	/// <summary>Settings read as values: g a flag ("true", "yes", "1" or "on"), W a whole number (0 when there is none).</summary>
+	/// <summary>Settings read as values: IsTrue reads a flag ("true", "yes", "1" or "on"), ToInt a whole number (0 when there is none).</summary>
 	internal static class BoolParser {
-		public static bool g(string value) {
+		public static bool IsTrue(string value) {
 			if (string.IsNullOrEmpty(value)) return false;
 			string v = value.Trim();
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
-		public static int W(string value) { return Util.YD(value, 0); }
+		public static int ToInt(string value) { return Util.YD(value, 0); }
 		/// <summary>A whole number as long; throws when the text is none.</summary>
-		public static long R(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
+		public static long ToLong(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}
 
 	/// <summary>

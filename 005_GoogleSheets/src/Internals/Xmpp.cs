@@ -49,7 +49,7 @@ namespace GoogleSheets {
 		public bool IsGet() { return get; }
 		public string GetName() { return name; }
 		public string GetString() { return value ?? ""; }
-		public bool GetBool() { return BoolParser.g(value); }
+		public bool GetBool() { return BoolParser.IsTrue(value); }
 		public int GetInt() { return Util.YD(value, 0); }
 		/// <summary>The crypto component's names: p IsName, O IsGet, I the text, L the flag, C the number, F the long number.</summary>
 		public bool p(string other) { return IsName(other); }
