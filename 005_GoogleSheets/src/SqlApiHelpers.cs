@@ -818,7 +818,7 @@ namespace GoogleSheets
 			builder.bH(StringFormatter.A("Page successful: {0} results ({1} ms).", new object[]
 			{
 				resultCount,
-				ArrayHelpers.t() - startTime
+				ArrayHelpers.CurrentMillis() - startTime
 			}));
 			bool flag = nextPage != null;
 			if (flag)
@@ -851,14 +851,14 @@ namespace GoogleSheets
 				builder.bH(" ").bH(StringFormatter.A("Success: {0} results ({1} ms).", new object[]
 				{
 					resultCount,
-					ArrayHelpers.t() - startTime
+					ArrayHelpers.CurrentMillis() - startTime
 				}));
 			}
 			else
 			{
 				builder.bH(" ").bH(StringFormatter.A("Success: ({0} ms).", new object[]
 				{
-					ArrayHelpers.t() - startTime
+					ArrayHelpers.CurrentMillis() - startTime
 				}));
 			}
 			connection.xa(builder.ToString(), 1);

@@ -63,7 +63,7 @@ namespace GoogleSheets {
         int count = end - start;
         EnsureCapacity(count);
 
-        ArrayHelpers.S(data, start, buffer, length, count);
+        ArrayHelpers.Copy(data, start, buffer, length, count);
         length += count;
       }
 
@@ -80,7 +80,7 @@ namespace GoogleSheets {
     public Utf8ByteBuffer RemoveRange(int start, int end) {
 
       if (0 <= start && start < end && end <= length) {
-        ArrayHelpers.S(buffer, end, buffer, start, length - end);
+        ArrayHelpers.Copy(buffer, end, buffer, start, length - end);
         length -= end - start;
       }
 
@@ -96,7 +96,7 @@ namespace GoogleSheets {
         // Grows to the required size plus a quarter: 256 bytes needing 300 become 375.
         byte[] grown = new byte[required + required/4];
 
-        ArrayHelpers.S(buffer, 0, grown, 0, length);
+        ArrayHelpers.Copy(buffer, 0, grown, 0, length);
         buffer = grown;
 
         if (collectOnGrow)
@@ -106,7 +106,7 @@ namespace GoogleSheets {
 
     public byte[] ToArray() {
       byte[] result = new byte[length];
-      ArrayHelpers.S(buffer, 0, result, 0, length);
+      ArrayHelpers.Copy(buffer, 0, result, 0, length);
       
       return result;
     }

@@ -322,10 +322,10 @@ namespace GoogleSheets {
 		public string s() { return Message; }
 	}
 
-	/// <summary>Array copying (S, as Array.Copy, overlapping ranges included) and the clock in milliseconds (t).</summary>
+	/// <summary>Array copying (Copy, as Array.Copy, overlapping ranges included) and the clock in milliseconds (CurrentMillis).</summary>
 	internal static class ArrayHelpers {
-		public static void S(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
-		public static long t() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+		public static void Copy(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
+		public static long CurrentMillis() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
 	/// <summary>Settings read as values: IsTrue reads a flag ("true", "yes", "1" or "on"), ToInt a whole number (0 when there is none).</summary>
