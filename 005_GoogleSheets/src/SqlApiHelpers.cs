@@ -815,7 +815,7 @@ namespace GoogleSheets
 		public static void LogPageResult(ConnectionHandle connection, string nextPage, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.A("Page successful: {0} results ({1} ms).", new object[]
+			builder.bH(StringFormatter.Format("Page successful: {0} results ({1} ms).", new object[]
 			{
 				resultCount,
 				ArrayHelpers.CurrentMillis() - startTime
@@ -823,7 +823,7 @@ namespace GoogleSheets
 			bool flag = nextPage != null;
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("NextPage: [{0}].", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("NextPage: [{0}].", new object[]
 				{
 					nextPage
 				}));
@@ -833,14 +833,14 @@ namespace GoogleSheets
 		public static void LogQueryExecution(ConnectionHandle connection, SqlParser parser, int mode, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.A("Executed query: [{0}].", new object[]
+			builder.bH(StringFormatter.Format("Executed query: [{0}].", new object[]
 			{
 				parser.GetOriginal()
 			}));
 			bool flag = ExecutionModes.A(mode);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("Mode: [Schema Only].", new object[0]));
+				builder.bH(" ").bH(StringFormatter.Format("Mode: [Schema Only].", new object[0]));
 			}
 			// The result count is shown only for SELECT statements with a count of zero or more.
 			// Otherwise only the elapsed time is logged.
@@ -848,7 +848,7 @@ namespace GoogleSheets
 			flag = (flag2 && resultCount >= 0L);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("Success: {0} results ({1} ms).", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("Success: {0} results ({1} ms).", new object[]
 				{
 					resultCount,
 					ArrayHelpers.CurrentMillis() - startTime
@@ -856,7 +856,7 @@ namespace GoogleSheets
 			}
 			else
 			{
-				builder.bH(" ").bH(StringFormatter.A("Success: ({0} ms).", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("Success: ({0} ms).", new object[]
 				{
 					ArrayHelpers.CurrentMillis() - startTime
 				}));
@@ -2368,7 +2368,7 @@ namespace GoogleSheets
 				flag = (logger != null);
 				if (flag)
 				{
-					logger.Log(2, "", StringFormatter.A("Warning: {0}", new object[]
+					logger.Log(2, "", StringFormatter.Format("Warning: {0}", new object[]
 					{
 						Util.ar(ex)
 					}));

@@ -37,7 +37,7 @@ namespace GoogleSheets {
 
 	/// <summary>Log and message text: A fills a composite format with its arguments, numbers and dates in the invariant culture.</summary>
 	internal static class StringFormatter {
-		public static string A(string format, object[] args) {
+		public static string Format(string format, object[] args) {
 			return string.Format(CultureInfo.InvariantCulture, format, args);
 		}
 	}
