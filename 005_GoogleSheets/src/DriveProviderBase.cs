@@ -150,14 +150,14 @@ namespace GoogleSheets {
 
       String logfile = Util.YI(Config.HY("logfile"),"");
       if(!Util.fY(logfile)) {
-        LogWriter.E(logfile).d(2, "[Request] {0}", req);
+        LogWriter.ForFile(logfile).WriteFormat(2, "[Request] {0}", req);
       }
     }
 
     protected internal void LogResponse() {
       String logfile = Util.YI(Config.HY("logfile"),"");
       if(!Util.fY(logfile)) {
-        LogWriter.E(logfile).d(2, 
+        LogWriter.ForFile(logfile).WriteFormat(2, 
           "[Response] {0}", 
           Connection.AT("StatusLine")
           );
@@ -166,14 +166,14 @@ namespace GoogleSheets {
         t.bH("[Request]\r\n[HTTP Headers]\r\n");
         t.bH(Connection.AT("SentHeaders"));
         t.bH(Connection.AT("TransferredRequest"));
-        LogWriter.E(logfile).O(3, t.ToString());
+        LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
 
         t.F(0);
         t.bH("[Response]\r\n[HTTP Headers]\r\n")
          .bH(Connection.AT("StatusLine")).bH("\r\n");
         t.bH(Connection.AT("TransferredHeaders"));
         t.bH(Connection.AT("TransferredData"));
-        LogWriter.E(logfile).O(3, t.ToString());
+        LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
       }
     }
 

@@ -87,7 +87,7 @@ namespace GoogleSheets
       {
         if (!Util.fY(logFile))
         {
-			LogWriter writer = LogWriter.E(logFile);
+			LogWriter writer = LogWriter.ForFile(logFile);
 			if(null != writer){
 				int level = 4;
 				string message = "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}";
@@ -95,7 +95,7 @@ namespace GoogleSheets
 				values[0] = sslCert;
 				values[1] = Util.aU(serverCert);
 				values[2] = Util.fx(accepted);
-				writer.d(level, message, values);
+				writer.WriteFormat(level, message, values);
 			}
         }
       }
@@ -115,7 +115,7 @@ namespace GoogleSheets
       {
         if (!Util.fY(logFile))
         {
-			LogWriter writer = LogWriter.E(logFile);
+			LogWriter writer = LogWriter.ForFile(logFile);
 			if(null != writer && null != certChain){
 				TextBuilder builder = new TextBuilder();
 				if(serverSide){
@@ -132,7 +132,7 @@ namespace GoogleSheets
 					}
 					builder.bH(Util.KM("{0}: [{1}]\r\n", new string[]{string.Concat(i), Util.aU(certChain.ItemAt(i))}));
 				}
-				writer.O(5, builder.ToString());
+				writer.WriteLine(5, builder.ToString());
 			}
         }
       }
@@ -280,11 +280,11 @@ namespace GoogleSheets
 	  try {
 		  string logFile = this.Config.HY("logfile");
 		  if (!Util.fY(logFile)) {
-			  LogWriter writer = LogWriter.E(logFile);
+			  LogWriter writer = LogWriter.ForFile(logFile);
 			  if (!Util.fY(this.Config.HY("connectionid"))) {
-				  writer.d(5, "[Connection {0}] [SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
+				  writer.WriteFormat(5, "[Connection {0}] [SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
 			  } else {
-				  writer.d(5, "[SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
+				  writer.WriteFormat(5, "[SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
 			  }
 		  }
 	  } catch (ApiException) {

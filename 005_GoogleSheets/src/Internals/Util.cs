@@ -341,18 +341,18 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The log file of a component (Logfile input): E gives the writer of a file; d writes a line
-	/// of a level from a format and its values, O a line of text.
+	/// The log file of a component (Logfile input): ForFile gives the writer of a file; WriteFormat
+	/// writes a line of a level from a format and its values, WriteLine a line of text.
 	/// </summary>
 	internal sealed class LogWriter {
 		private readonly string file;
 		private LogWriter(string file) { this.file = file; }
 
-		public static LogWriter E(string file) { return string.IsNullOrEmpty(file) ? null : new LogWriter(Environment.ExpandEnvironmentVariables(file)); }
+		public static LogWriter ForFile(string file) { return string.IsNullOrEmpty(file) ? null : new LogWriter(Environment.ExpandEnvironmentVariables(file)); }
 
-		public void d(int level, string format, params string[] values) { O(level, string.Format(CultureInfo.InvariantCulture, format, (object[])values)); }
+		public void WriteFormat(int level, string format, params string[] values) { WriteLine(level, string.Format(CultureInfo.InvariantCulture, format, (object[])values)); }
 
-		public void O(int level, string text) {
+		public void WriteLine(int level, string text) {
 			lock (typeof(LogWriter)) System.IO.File.AppendAllText(file, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + text + Environment.NewLine);
 		}
 	}
