@@ -807,7 +807,7 @@ namespace GoogleCalendarProvider
 			statement.SetColumns(columns);
 
 			SimpleList<DataRecord> import = new SimpleList<DataRecord>();
-			DataRecord row = RowFactory.Y();
+			DataRecord row = RowFactory.CreateRow();
 			row.st("LAST_RECORD_MAX_TIME", writeResult.w == null ? (String) null : writeResult.w.sd(""));
 			row.st("AFFECTED_ROWS", "" + writeResult.bpl);
 			if (writeResult.n != null)

@@ -510,7 +510,7 @@ namespace GoogleCalendarProvider
             {
                 foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
                 {
-                    HttpHeaderSet row = RowFactory.Y();
+                    HttpHeaderSet row = RowFactory.CreateRow();
                     row.st("CatalogName", catalog.GetCatalogName());
                     if (mappings != null)
                     {
@@ -548,7 +548,7 @@ namespace GoogleCalendarProvider
             {
                 foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
                 {
-                    HttpHeaderSet row = RowFactory.Y();
+                    HttpHeaderSet row = RowFactory.CreateRow();
                     row.st("CatalogName", schema.GetCatalogName());
                     row.st("SchemaName", schema.GetSchemaName());
                     rows.Add(row);
@@ -602,7 +602,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < tables.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = tables.S(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -672,7 +672,7 @@ namespace GoogleCalendarProvider
                         while (enumerator.MoveNext())
                         {
                             HttpHeaderSet result = enumerator.Current;
-                            HttpHeaderSet row = RowFactory.Y();
+                            HttpHeaderSet row = RowFactory.CreateRow();
                             // When no key column is found, the row's Id field is used.
                             row.st("Id", result.bb(ConnectionStringUtil.md(keyColumn) ? "Id" : keyColumn));
                             row.st("Batch", batch);
@@ -723,7 +723,7 @@ namespace GoogleCalendarProvider
                         int keyIndex = ConnectionStringUtil.md(keyColumn) ? -1 : metadata.FindColumnIndex(keyColumn, null);
                         while (resultSet.Next())
                         {
-                            HttpHeaderSet row = RowFactory.Y();
+                            HttpHeaderSet row = RowFactory.CreateRow();
                             if (keyIndex > -1)
                             {
                                 row.st("Id", (string) resultSet.GetValue(keyIndex, 16));
@@ -788,7 +788,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < indexes.g(); ++i)
             {
                 EvdeFen.Sql.IndexInfo index = indexes.c(i);
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", index.GetCatalogName());
                 row.st("SchemaName", index.GetSchemaName());
                 row.st("TableName", index.GetTableName());
@@ -825,7 +825,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < views.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = views.S(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -1001,7 +1001,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < columns.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.ColumnInfo column = columns.GetColumnAt(i);
                 bool isPseudoColumn = ConnectionStringUtil.WF(column.GetExtraInfo("IsPseudoColumn"), false);
                 // With pseudoColumns on, only pseudo columns are returned. With it off, pseudo
@@ -1218,7 +1218,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < procedures.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpInfo info = procedures.B(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -1259,7 +1259,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < procedureParameters.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpParameterInfo info = procedureParameters.a(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -1314,7 +1314,7 @@ namespace GoogleCalendarProvider
             status.x(replicate);
             while (status.D())
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("ReplicateId", status.T());
                 row.st("Query", status.g());
                 row.st("Source", status.U());
@@ -1349,7 +1349,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Id", stat.Id);
             row.st("ConnectionId", stat.ConnectionId);
             row.st("Sql", stat.Sql);
@@ -2023,7 +2023,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", foreignKey.GetFkCatalogName());
                 row.st("SchemaName", foreignKey.GetFkSchemaName());
                 row.st("TableName", foreignKey.GetFkTableName());
@@ -2052,7 +2052,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             foreach (EvdeFen.Sql.ColumnInfo key in keys)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", key.GetCatalogName());
                 row.st("SchemaName", key.GetSchemaName());
                 row.st("TableName", key.GetTableName());
@@ -2158,7 +2158,7 @@ namespace GoogleCalendarProvider
         private SimpleList<HttpHeaderSet> ListInformation()
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Product", ProviderSettings.GetProviderValue("Product"));
             row.st("Version", ProviderSettings.GetProviderValue("Version"));
             row.st("Datasource", ProviderSettings.GetProviderValue("Datasource"));
@@ -2416,7 +2416,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet CreateSqlInfoRow(string name, string value)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("NAME", name);
             row.st("VALUE", value);
             return row;
@@ -2424,7 +2424,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet CreateOptionRow(string name, string value)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Name", name);
             row.st("Value", value);
             return row;

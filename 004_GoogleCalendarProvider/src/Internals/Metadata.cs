@@ -21,8 +21,7 @@ namespace GoogleCalendarProvider {
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
 	internal static class RowFactory {
-		public static HttpHeaderSet Y() { return new HttpHeaderSet(); }
-		public static HttpHeaderSet CreateRow() { return Y(); }
+		public static HttpHeaderSet CreateRow() { return new HttpHeaderSet(); }
 	}
 
 	/// <summary>The type name of an engine data type.</summary>
