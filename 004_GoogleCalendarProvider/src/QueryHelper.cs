@@ -817,7 +817,7 @@ namespace GoogleCalendarProvider {
       object[] q = new object[2];
       q[0] = k;
       // The elapsed time is the current StopwatchClock reading minus the start value l, in ms.
-      q[1] = StopwatchClock.B() - l;
+      q[1] = StopwatchClock.ElapsedMilliseconds() - l;
       y.Eh(MessageFormatter.Format(z, q));
       bool s = h == null;
       if (!s) {
@@ -853,13 +853,13 @@ namespace GoogleCalendarProvider {
         string ak = "Success: {0} results ({1} ms).";
         y = new object[2];
         y[0] = l;
-        y[1] = StopwatchClock.B() - m;
+        y[1] = StopwatchClock.ElapsedMilliseconds() - m;
         ag.Eh(MessageFormatter.Format(ak, y));
       } else {
         TextBuffer am = q.Eh(" ");
         string an = "Success: ({0} ms).";
         y = new object[1];
-        y[0] = StopwatchClock.B() - m;
+        y[0] = StopwatchClock.ElapsedMilliseconds() - m;
         am.Eh(MessageFormatter.Format(an, y));
       }
 

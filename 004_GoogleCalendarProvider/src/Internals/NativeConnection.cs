@@ -291,7 +291,7 @@ namespace GoogleCalendarProvider {
 		public IResultSet Execute(QueryParameterCollection parameters) {
 			QueryHelper.BindParameters(query, parameters, null);
 			QueryStatEntry stat = ProgressTracker.Start(connection.GetConnectionProperty("_userconnection"), query.GetOriginal());
-			long start = StopwatchClock.B();
+			long start = StopwatchClock.ElapsedMilliseconds();
 			try {
 				if (query.GetStatementType() == StatementType.CACHE) {
 					// The CACHE statement runs on its own executor.

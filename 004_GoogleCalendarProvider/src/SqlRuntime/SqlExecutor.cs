@@ -75,7 +75,7 @@ namespace GoogleCalendarProvider
 		public IResultSet AA(QueryParameterCollection parameters)
 		{
 			awd = parameters ?? new QueryParameterCollection();
-			b = StopwatchClock.B();
+			b = StopwatchClock.ElapsedMilliseconds();
 			An();
 			Ak();
 			AF();
