@@ -235,7 +235,7 @@ namespace GoogleCalendarProvider {
 		private void ApplyPaging(IChainedJoin target, ScopedConnection<IDataConnection> scoped, IDataConnection s) {
 			// In the execution mode tested here, at most one row is needed, so the limit is forced
 			// to 1 and the statement's own LIMIT is ignored.
-			int limit = (ExecutionModes.L(plan.tE().qF()) ? 1 : ReadLimit(scoped));
+			int limit = (ExecutionModes.IsSingleRow(plan.tE().qF()) ? 1 : ReadLimit(scoped));
 			int offset = ReadOffset(scoped);
 			int fetchSize = defaultFetchSize;
 			int cacheSize = defaultCacheSize;

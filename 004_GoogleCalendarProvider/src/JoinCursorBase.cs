@@ -988,7 +988,7 @@ namespace GoogleCalendarProvider
             if (!object.ReferenceEquals(this.result, null))
                 this.ResetCursor(false);
             int mode = this.plan.tE().qF();
-            if (!ExecutionModes.v(mode))
+            if (!ExecutionModes.IsSchemaOnly(mode))
                 mode = this.UsesJoinMode() ? 16 : 0;
             TResult opened = this.OpenResult(this.plan, this.table, this.outerColumns, mode);
             this.justOpened = !object.ReferenceEquals(opened, null);

@@ -231,7 +231,7 @@ namespace GoogleCalendarProvider
 
             // In this execution mode only the result shape is needed. An empty row set is returned
             // and no metadata is fetched.
-            if (ExecutionModes.v(mode))
+            if (ExecutionModes.IsSchemaOnly(mode))
             {
                 return new ResultSetWriter(new SimpleList<HttpHeaderSet>(), select, connection, null);
             }

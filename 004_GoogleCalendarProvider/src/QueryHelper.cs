@@ -839,7 +839,7 @@ namespace GoogleCalendarProvider {
       object[] y = new object[1];
       y[0] = h.GetOriginal();
       aa.Eh(MessageFormatter.Format(ac, y));
-      bool z = !ExecutionModes.v(k);
+      bool z = !ExecutionModes.IsSchemaOnly(k);
       if (!z) {
         q.Eh(" ").Eh(MessageFormatter.Format("Mode: [Schema Only]."));
       }
