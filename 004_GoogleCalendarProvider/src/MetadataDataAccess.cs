@@ -954,7 +954,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
             }
             else
@@ -975,7 +975,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
             }
 
@@ -1174,7 +1174,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
 
                 return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
@@ -1187,7 +1187,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
 
                 return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
@@ -2125,7 +2125,7 @@ namespace GoogleCalendarProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new KeywordException("", ExceptionMessages.x(ex), ex);
+                        throw new KeywordException("", ExceptionMessages.MessageOf(ex), ex);
                     }
                 }
             }
@@ -2147,7 +2147,7 @@ namespace GoogleCalendarProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new KeywordException("", ExceptionMessages.x(ex), ex);
+                        throw new KeywordException("", ExceptionMessages.MessageOf(ex), ex);
                     }
                 }
             }

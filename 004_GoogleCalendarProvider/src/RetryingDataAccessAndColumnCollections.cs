@@ -1170,7 +1170,7 @@ namespace GoogleCalendarProvider
 			}
 			catch (Exception ex)
 			{
-				throw new KeywordException("ConnectionException", ExceptionMessages.x(ex), ex);
+				throw new KeywordException("ConnectionException", ExceptionMessages.MessageOf(ex), ex);
 			}
 			return new ColumnInfoCollection(list.p(typeof(ColumnInfo)));
 		}
