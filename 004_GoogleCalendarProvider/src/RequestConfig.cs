@@ -1097,9 +1097,9 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.M(str)) != null))
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.ForPath(str)) != null))
                 {
-                    log.F(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
+                    log.WriteFormat(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
                             new String[] { str2, GoogleCalendarProvider.ConnectionStringUtil.Qx(bArr), GoogleCalendarProvider.ConnectionStringUtil.mh(z) });
                 }
             }
@@ -1112,7 +1112,7 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.M(str)) != null && arrayList != null)
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.ForPath(str)) != null && arrayList != null)
                 {
                     TextBuffer stringBuffer = new TextBuffer();
                     if (z)
@@ -1135,7 +1135,7 @@ namespace GoogleCalendarProvider
                         }
                         stringBuffer.Eh(GoogleCalendarProvider.ConnectionStringUtil.IE("{0}: [{1}]\r\n", new String[]{ i.ToString(), GoogleCalendarProvider.ConnectionStringUtil.Qx(arrayList.yO(i))}));
                     }
-                    log.g(5, stringBuffer.ToString());
+                    log.WriteLine(5, stringBuffer.ToString());
                 }
             }
             catch (Exception unused)
