@@ -36,7 +36,7 @@ public class GoogleCalendarConnection:ProviderConnection,IDbConnection,IDisposab
   /// </summary>
   static GoogleCalendarConnection(){
     licenseManagerLock=new object();
-    Localization.Q("en");
+    Localization.SetLocale("en");
   }
   /// <summary>
   /// An empty connection string fails the OEM pre-check, so this constructor always takes the
