@@ -553,7 +553,7 @@ namespace FacebookConnector {
 						if (!(IsMemoryLocation(settingsLocation) || !(settingsLocation.Length > 0))) {
 							string ae = Strings.N(null, settingsLocation);
 							try {
-								long ah = Clock.y();
+								long ah = Clock.CurrentMillis();
 								int ai = this.Connection.ah() * 1000;
 								int al = Strings.xY(GetProperty("OAuthTokenLeaseTime"), 2000);
 								if (al < 2000)
@@ -564,9 +564,9 @@ namespace FacebookConnector {
 									Strings.T(this.settingsLocation + ".lock");
 								while (ae.Equals("")) {
 									Strings.q(OAuthConnection.SleepLock, 50, true);
-									if (Clock.y() > (ah + ai)) {
+									if (Clock.CurrentMillis() > (ah + ai)) {
 										if (Strings.A(this.settingsLocation + ".lock") > ah)
-											ah = Clock.y();
+											ah = Clock.CurrentMillis();
 										else
 											Strings.T(this.settingsLocation + ".lock");
 									}
@@ -579,8 +579,8 @@ namespace FacebookConnector {
 								else {
 									ad = this.GetTokenState();
 									if ((ad == TokenState.ExpiringSoon || ad == TokenState.NoExpiry) && al > 0) {
-										long ap = Clock.y();
-										while ((Clock.y() - ap) < al)
+										long ap = Clock.CurrentMillis();
+										while ((Clock.CurrentMillis() - ap) < al)
 											Strings.q(OAuthConnection.SleepLock, 50, true);
 									}
 									if (ad != TokenState.Valid) {
@@ -742,7 +742,7 @@ namespace FacebookConnector {
 		private void RequestToken(int c) {
 			NameValueTable e = new NameValueTable();
 			ResultList<IParameterBag> o = null;
-			this.Connection.SetConnectionProperty("_persist_token_timestamp", string.Concat(Clock.y()));
+			this.Connection.SetConnectionProperty("_persist_token_timestamp", string.Concat(Clock.CurrentMillis()));
 			switch (c) {
 				case 1:
 					if (!(Strings.vN(this.GetVerifier())))
@@ -789,7 +789,7 @@ namespace FacebookConnector {
 			if (o == -1)
 				return TokenState.Valid;
 			long p = long.Parse(e);
-			long r = Clock.y();
+			long r = Clock.CurrentMillis();
 			long s = r - p;
 			long t = o * 1000;
 			if (s > t * 0.9 || (t - s) < 10000) {

@@ -536,7 +536,7 @@ namespace FacebookConnector {
 				if (!IsMemoryLocation(credentialsFilePath) && credentialsFilePath.Length > 0) { 
 					string s=Strings.N((string)null, credentialsFilePath) ;
 					 try {
-						long f=Clock.y() ;
+						long f=Clock.CurrentMillis() ;
 						long l=this.Connection.ah()*1000 ;
 						// n comes from CredentialFileLeaseTime, defaults to 2000 and is raised to
 						// 2000 when lower. l is raised to n, so a setting of 500 gives n = l =
@@ -554,9 +554,9 @@ namespace FacebookConnector {
 						// newer than f restarts the wait, and an older one is passed to Strings.T.
 						while(s.Equals("")) {
 							Strings.q(fileLock, 50, true);
-							if(Clock.y()>f+l) {
+							if(Clock.CurrentMillis()>f+l) {
 								if(Strings.A(credentialsFilePath+".lock")>f) {
-									f=Clock.y() ;
+									f=Clock.CurrentMillis() ;
 								} else
 									Strings.T(credentialsFilePath+".lock") ;
 							}
@@ -570,8 +570,8 @@ namespace FacebookConnector {
 						// Before handling a refresh of a token that is not yet expired, the holder
 						// waits n.
 						if((v==TokenStatus.REFRESHABLE || v==TokenStatus.NORESPONSEREFRESHABLE) && n>0) {
-							long i=Clock.y() ;
-							while(Clock.y()-i<n) {
+							long i=Clock.CurrentMillis() ;
+							while(Clock.CurrentMillis()-i<n) {
 								Strings.q(fileLock, 50, true);
 							}
 						}
@@ -668,7 +668,7 @@ namespace FacebookConnector {
 			ResultList<IParameterBag> v = null ;
 			// The stamp is set before the request runs, so the age GetTokenStatus derives from it
 			// counts from before the token was issued.
-			this.Connection.SetConnectionProperty("_persist_credentials_timestamp", string.Concat(Clock.y()));
+			this.Connection.SetConnectionProperty("_persist_credentials_timestamp", string.Concat(Clock.CurrentMillis()));
 			v = ExecuteAndCollect( null, null, 0, h, new NameValueTable(), 0, AuthLevel.QUERY) ;
 			if ( v.H()>0) {
 				// Only the first result is used; extra results are ignored.
@@ -720,7 +720,7 @@ namespace FacebookConnector {
 				return TokenStatus.UNCHANGED;
 			}
 			long l=long.Parse(s);
-			long n=Clock.y();
+			long n=Clock.CurrentMillis();
 			long v=n-l;
 			long f=i*1000;
 			// A refresh is due once the age v passes 90% of f or under 10000 is left. Up to f+2000

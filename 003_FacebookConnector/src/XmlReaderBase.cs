@@ -30,16 +30,16 @@ namespace FacebookConnector
 				{
 					capacity *= 2;
 					newNames = new string[capacity];
-					Clock.B(this.names, 0, newNames, 0, depth);
+					Clock.Copy(this.names, 0, newNames, 0, depth);
 					this.names = newNames;
 					newCounts = new int[capacity];
-					Clock.B(counts, 0, newCounts, 0, depth);
+					Clock.Copy(counts, 0, newCounts, 0, depth);
 					counts = newCounts;
 					newSiblingNames = new ObjectList[capacity];
-					Clock.B(siblingNames, 0, newSiblingNames, 0, depth);
+					Clock.Copy(siblingNames, 0, newSiblingNames, 0, depth);
 					siblingNames = newSiblingNames;
 					newSiblingCounts = new ObjectList[capacity];
-					Clock.B(siblingCounts, 0, newSiblingCounts, 0, depth);
+					Clock.Copy(siblingCounts, 0, newSiblingCounts, 0, depth);
 					siblingCounts = newSiblingCounts;
 				}
 				if (siblingNames[depth] == null)

@@ -80,15 +80,15 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>Milliseconds now (y); B copies part of an array into another.</summary>
+	/// <summary>Milliseconds now (CurrentMillis); Copy copies part of an array into another.</summary>
 	internal static class Clock
 	{
-		public static void B(Array source, int sourceIndex, Array target, int targetIndex, int length)
+		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length)
 		{
 			Array.Copy(source, sourceIndex, target, targetIndex, length);
 		}
 
-		public static long y()
+		public static long CurrentMillis()
 		{
 			return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;
 		}
