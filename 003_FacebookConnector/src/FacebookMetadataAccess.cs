@@ -529,7 +529,7 @@ namespace FacebookConnector {
 			ItemList<ResultRow> rows = new ItemList<ResultRow>();
 			if (list != null) {
 				foreach (var catalogInfo in list) {
-					ResultRow row = RowFactory.q();
+					ResultRow row = RowFactory.CreateRow();
 					row.hQ("CatalogName", catalogInfo.GetCatalogName());
 					if (customColumns != null) {
 						foreach (var customColumn in customColumns) {
@@ -555,7 +555,7 @@ namespace FacebookConnector {
 			ItemList<ResultRow> rows = new ItemList<ResultRow>();
 			if (list != null) {
 				foreach (var schemaInfo in list) {
-					ResultRow row = RowFactory.q();
+					ResultRow row = RowFactory.CreateRow();
 					row.hQ("CatalogName", schemaInfo.GetCatalogName());
 					row.hQ("SchemaName", schemaInfo.GetSchemaName());
 					rows.Add(row);
@@ -596,7 +596,7 @@ namespace FacebookConnector {
 			}
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < tables.x(); index++) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				var tableInfo = tables.T(index);
 				row.hQ("CatalogName", tableInfo.GetCatalogName());
 				row.hQ("SchemaName", tableInfo.GetSchemaName());
@@ -640,7 +640,7 @@ namespace FacebookConnector {
 				}
 				if (list != null) {
 					foreach (var record in list) {
-						var row = RowFactory.q();
+						var row = RowFactory.CreateRow();
 						row.hQ("Id", record.wf(Strings.vN(idColumn) ? "Id" : idColumn));
 						row.hQ("Batch", batch);
 						row.hQ("Operation", operation);
@@ -680,7 +680,7 @@ namespace FacebookConnector {
 						// unset on every row.
 						int idIndex = (!Strings.vN(idColumn)) ? lastResultInfoRecord.x(idColumn, null) : (-1);
 						while (resultSet.Next()) {
-							var row = RowFactory.q();
+							var row = RowFactory.CreateRow();
 
 							if (idIndex > -1) {
 								row.hQ("Id", (String)resultSet.GetValue(idIndex, 16));
@@ -731,7 +731,7 @@ namespace FacebookConnector {
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < indexes.x(); index++) {
 				var indexInfo = indexes.H(index);
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				row.hQ("CatalogName", indexInfo.GetCatalogName());
 				row.hQ("SchemaName", indexInfo.GetSchemaName());
 				row.hQ("TableName", indexInfo.GetTableName());
@@ -760,7 +760,7 @@ namespace FacebookConnector {
 			}
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < views.x(); index++) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				var tableInfo = views.T(index);
 				row.hQ("CatalogName", tableInfo.GetCatalogName());
 				row.hQ("SchemaName", tableInfo.GetSchemaName());
@@ -877,7 +877,7 @@ namespace FacebookConnector {
 			var pseudoColumnList = ColumnDefinitionFactory.b(connectionProperty, tableName);
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < columns.x(); index++) {
-				ResultRow row = RowFactory.q();
+				ResultRow row = RowFactory.CreateRow();
 				var columnInfo = columns.E(index);
 				bool isPseudoColumn = Strings.xj(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				// With IsPseudoColumn requested, only pseudo columns are returned. Otherwise a
@@ -1030,7 +1030,7 @@ namespace FacebookConnector {
 			}
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < procedures.x(); index++) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				var spInfo = procedures.V(index);
 				row.hQ("CatalogName", spInfo.GetCatalogName());
 				row.hQ("SchemaName", spInfo.GetSchemaName());
@@ -1061,7 +1061,7 @@ namespace FacebookConnector {
 			}
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < procedureParameters.x(); index++) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				var spParameterInfo = procedureParameters.G(index);
 				row.hQ("CatalogName", spParameterInfo.GetCatalogName());
 				row.hQ("SchemaName", spParameterInfo.GetSchemaName());
@@ -1109,7 +1109,7 @@ namespace FacebookConnector {
 			ReplicateInfo replicateInfo = ReplicateInfo.d(this.connection, this.connection.sJ());
 			replicateInfo.C(statement);
 			while (replicateInfo.b()) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				row.hQ("ReplicateId", replicateInfo.LL());
 				row.hQ("Query", replicateInfo.G());
 				row.hQ("Source", replicateInfo.F());
@@ -1137,7 +1137,7 @@ namespace FacebookConnector {
 		/// unknown.
 		/// </summary>
 		private static ResultRow CreateQueryStatsRow(ReplicateStatus status) {
-			var row = RowFactory.q();
+			var row = RowFactory.CreateRow();
 			row.hQ("Id", status.c);
 			row.hQ("ConnectionId", status.T);
 			row.hQ("Sql", status.s);
@@ -1578,7 +1578,7 @@ namespace FacebookConnector {
 		private ItemList<ResultRow> CreateForeignKeyRows(ForeignKeyInfo[] list, String foreignKeyType) {
 			var rows = new ItemList<ResultRow>();
 			foreach (var foreignKeyInfo in list) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				row.hQ("CatalogName", foreignKeyInfo.GetFkCatalogName());
 				row.hQ("SchemaName", foreignKeyInfo.GetFkSchemaName());
 				row.hQ("TableName", foreignKeyInfo.GetFkTableName());
@@ -1601,7 +1601,7 @@ namespace FacebookConnector {
 		private static ItemList<ResultRow> CreatePrimaryKeyRows(EvdeFen.Sql.ColumnInfo[] list) {
 			var rows = new ItemList<ResultRow>();
 			foreach (var columnInformation in list) {
-				var row = RowFactory.q();
+				var row = RowFactory.CreateRow();
 				row.hQ("CatalogName", columnInformation.GetCatalogName());
 				row.hQ("SchemaName", columnInformation.GetSchemaName());
 				row.hQ("TableName", columnInformation.GetTableName());
@@ -1676,7 +1676,7 @@ namespace FacebookConnector {
 		}
 		private ItemList<ResultRow> ListInformation() {
 			ItemList<ResultRow> result = new ItemList<ResultRow>();
-			var row = RowFactory.q();
+			var row = RowFactory.CreateRow();
 			row.hQ("Product", ProviderSettings.GetDefaultValue("Product"));
 			row.hQ("Version", ProviderSettings.GetDefaultValue("Version"));
 			row.hQ("Datasource", ProviderSettings.GetDefaultValue("Datasource"));
@@ -1875,14 +1875,14 @@ namespace FacebookConnector {
 			return connection.se(feature);
 		}
 		private static ResultRow CreateSqlInfoRow(String name, String value) {
-			var row = RowFactory.q();
+			var row = RowFactory.CreateRow();
 			row.hQ("NAME", name);
 			row.hQ("VALUE", value);
 
 			return row;
 		}
 		private static ResultRow CreateOptionRow(string name, string value) {
-			var row = RowFactory.q();
+			var row = RowFactory.CreateRow();
 			row.hQ("Name", name);
 			row.hQ("Value", value);
 

@@ -470,7 +470,7 @@ namespace FacebookConnector {
       if (Strings.u(Strings.k(Connection.aM(), scriptName)) || GetOrCreateSchema().x(scriptName)) {
         NameValueTable input = new NameValueTable();
         // config is filled but not passed to the script call below.
-        IParameterBag config = RowFactory.q();
+        IParameterBag config = RowFactory.CreateRow();
 
         config.hQ("description", "Stored procedure listing from sys script.");
         string scriptUri = Strings.k(Connection.aM(), scriptName);

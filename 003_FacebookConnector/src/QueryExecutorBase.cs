@@ -823,7 +823,7 @@ namespace FacebookConnector
             ResultSource metaInf = resultSet.O();
             if ( metaInf != null ) {
 
-                IParameterBag row = RowFactory.q();
+                IParameterBag row = RowFactory.CreateRow();
                 row.hQ("NextPageToken", metaInf.eg());
 
                 resultSet.N(row);

@@ -94,10 +94,10 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>A new row (q).</summary>
+	/// <summary>A new row (CreateRow).</summary>
 	internal static class RowFactory
 	{
-		public static ResultRow q()
+		public static ResultRow CreateRow()
 		{
 			return new IResultRowSource();
 		}
@@ -333,7 +333,7 @@ namespace FacebookConnector
 				case "sys_tables.rsd":
 					foreach (string file in TableFiles(session))
 					{
-						IParameterBag row = RowFactory.q();
+						IParameterBag row = RowFactory.CreateRow();
 						string name = System.IO.Path.GetFileNameWithoutExtension(file);
 						if (Matches(context.wn("TableName"), name))
 						{
@@ -435,7 +435,7 @@ namespace FacebookConnector
 			{
 				Dictionary<string, string> a = Attributes(m.Groups[1].Value);
 				string value;
-				IParameterBag row = RowFactory.q();
+				IParameterBag row = RowFactory.CreateRow();
 				row.hQ("TableName", table);
 				row.hQ("ColumnName", a.TryGetValue("name", out value) ? value : null);
 				row.hQ("DataTypeName", a.TryGetValue("xs:type", out value) ? value : "string");
@@ -589,7 +589,7 @@ namespace FacebookConnector
 		/// <summary>A context for a request: its inputs and the connection, query and parameters the operations read.</summary>
 		public IRequestContext G(QueryRequest request, RowCollectingOptions options)
 		{
-			IParameterBag input = RowFactory.q();
+			IParameterBag input = RowFactory.CreateRow();
 			Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 			objects["connection"] = Connection;
 			objects["language.service"] = new ServiceProvider(Connection);

@@ -104,7 +104,7 @@ namespace FacebookConnector
 		/// <summary>Adds a row of values under the names given, in order (F).</summary>
 		public void F(string[] values, string[] names)
 		{
-			ResultRow row = RowFactory.q();
+			ResultRow row = RowFactory.CreateRow();
 			for (int i = 0; i < names.Length && i < values.Length; i++)
 			{
 				row.hQ(names[i], values[i]);
