@@ -1959,7 +1959,7 @@ namespace FacebookConnector {
 			}
 			var values = new String[expressions.Length];
 			for (int j = 0; j < expressions.Length; j++) {
-				if (SqlHelper.k(expressions[j])) {
+				if (SqlHelper.IsParameter(expressions[j])) {
 					var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
 					if (queryParameter == null) {
 						throw MetadataErrorFactory.Create(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
@@ -2012,7 +2012,7 @@ namespace FacebookConnector {
             {
 				return null;
             }
-			else if(SqlHelper.k(sqlExpression))
+			else if(SqlHelper.IsParameter(sqlExpression))
             {
 				var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)sqlExpression).GetParameterName());
 				if (queryParameter == null)

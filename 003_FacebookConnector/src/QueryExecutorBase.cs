@@ -216,7 +216,7 @@ namespace FacebookConnector
 
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                String[] tokens = SqlHelper.l(tokenizer);
+                String[] tokens = SqlHelper.Words(tokenizer);
 
                 if ( tokens.Length >= 3 ) {
 
@@ -447,7 +447,7 @@ namespace FacebookConnector
 
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                    String[] tokens = SqlHelper.l(tokenizer);
+                    String[] tokens = SqlHelper.Words(tokenizer);
 
                 if (tokens.Length >= 3) {
 
@@ -888,7 +888,7 @@ namespace FacebookConnector
             if (cmdType == 4) {
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                String[] tokens = SqlHelper.l(tokenizer);
+                String[] tokens = SqlHelper.Words(tokenizer);
 
                 if (tokens.Length >= 3) {
 

@@ -103,16 +103,16 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The words of a statement (l).</summary>
+	/// <summary>The words of a statement (Words).</summary>
 	internal static class SqlHelper
 	{
-		/// <summary>Whether an expression is a parameter placeholder (k).</summary>
-		public static bool k(SqlExpression expression)
+		/// <summary>Whether an expression is a parameter placeholder (IsParameter).</summary>
+		public static bool IsParameter(SqlExpression expression)
 		{
 			return expression is SqlValueExpression && ((SqlValueExpression)expression).IsParameter();
 		}
 
-		public static string[] l(SqlTokenizer tokenizer)
+		public static string[] Words(SqlTokenizer tokenizer)
 		{
 			List<string> words = new List<string>();
 			foreach (string word in Regex.Split(tokenizer.GetText() ?? "", "\\s+"))
