@@ -17,7 +17,7 @@ namespace GoogleSheets {
                 ParsePart(StringHelper.m(range, 0, range.IndexOf(":")), true);
                 ParsePart(StringHelper.m(range, range.IndexOf(":") + 1, range.Length), false);
             }
-            else if (range.IndexOf(":") == range.Length) throw ApiErrorFactory.j("GoogleSheets Exception", "The range format was invalid. Use the format A1:C4 to specify a range.");
+            else if (range.IndexOf(":") == range.Length) throw ApiErrorFactory.Create("GoogleSheets Exception", "The range format was invalid. Use the format A1:C4 to specify a range.");
             else ParsePart(range, true);
         }
         private void ParsePart(string part, bool isStart) {

@@ -40,7 +40,7 @@ namespace GoogleSheets
 			role = l.HY("role");
 			sendemails = Util.Ys(l.HY("sendemails"), true);
 			if( (Util.fY(id))  ||  (Util.fY(scope)) )
-				throw ApiErrorFactory.j("DocsACLAddException", "The Id and scope must be specified.");
+				throw ApiErrorFactory.Create("DocsACLAddException", "The Id and scope must be specified.");
 			
 			// Null role or type becomes an empty string before lowercasing, so ToLower never sees
 			// null; the defaults listed in the description are not applied here.

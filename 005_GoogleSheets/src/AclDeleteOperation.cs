@@ -26,7 +26,7 @@ namespace GoogleSheets
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
 			if(Util.fY(aclid))
-				throw ApiErrorFactory.j("DocsACLDeleteException", "The ACL Id must be specified.");
+				throw ApiErrorFactory.Create("DocsACLDeleteException", "The ACL Id must be specified.");
 				
 			// The title is the text after the last slash of the aclid, used only for the status
 			// message.

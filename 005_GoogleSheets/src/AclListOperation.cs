@@ -31,7 +31,7 @@ namespace GoogleSheets
 			uri = DocsServiceBase.DefaultFeedUrl;
 			id = l.HY("id");
 			if(Util.fY(id))
-				throw ApiErrorFactory.j("DocsACLListException", "The Id must be specified.");
+				throw ApiErrorFactory.Create("DocsACLListException", "The Id must be specified.");
 			
 			// we need just the resource id for the feed
 			string parentId = StringHelper.SubstringFrom(id, id.LastIndexOf("/"));

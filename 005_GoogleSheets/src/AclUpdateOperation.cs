@@ -35,7 +35,7 @@ namespace GoogleSheets
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
 			if(Util.fY(aclid))
-				throw ApiErrorFactory.j("DocsACLUpdateException", "The ACL Id must be specified.");
+				throw ApiErrorFactory.Create("DocsACLUpdateException", "The ACL Id must be specified.");
 				
 			// Dropping the last path segment of the edit link leaves the ACL feed URL; for example
 			// ".../acl/user%3Ax" gives ".../acl".
@@ -83,7 +83,7 @@ namespace GoogleSheets
 			// An empty type means no entry matched, since every matched entry carries a scope
 			// type.
 			if(Util.fY(type))
-				throw ApiErrorFactory.j("DocsACLUpdateException", "The specified Id of the ACL entry cannot be found.");
+				throw ApiErrorFactory.Create("DocsACLUpdateException", "The specified Id of the ACL entry cannot be found.");
 			
 			// Without a role input the existing role is kept, so the PUT rewrites the entry with
 			// the same role.

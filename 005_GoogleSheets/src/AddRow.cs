@@ -23,11 +23,11 @@ else {
 // A sheet name is always required for the lookup, together with either the spreadsheet name or a
 // feedlink.
 if(Util.fY(sheetName) || (Util.fY(name) && Util.fY(feedLink)))
-throw ApiErrorFactory.j("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
+throw ApiErrorFactory.Create("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
 
 feedUrl = GetAuthToken(context, authToken); 
 if (Util.fY(feedUrl)) 
-throw ApiErrorFactory.j("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+throw ApiErrorFactory.Create("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 
 ObjectMap values = new ObjectMap();
@@ -48,7 +48,7 @@ values.p(column, value);
 }
 
 // Adding the row is refused only when every mapped value is blank.
-if(allEmpty) throw ApiErrorFactory.j("AddRowException", "You cannot insert a row of empty data into a spreadsheet.", new object[] {});
+if(allEmpty) throw ApiErrorFactory.Create("AddRowException", "You cannot insert a row of empty data into a spreadsheet.", new object[] {});
 string entryXml = BuildRowEntryXml(values);
 string response = this.SendRequestWithVersion(InsertAction, entryXml, authToken, feedUrl, "3.0");
 // Success is judged by an XML-prefixed reply; any other response text is raised as the error.

@@ -38,9 +38,9 @@ else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + 
 else if( !Util.fY(name)){
 	feedUrl = FindContentSource(context, authToken);
 	if (Util.fY(feedUrl)) 
-		throw ApiErrorFactory.j("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+		throw ApiErrorFactory.Create("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
-else throw ApiErrorFactory.j("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
+else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
 
 string rowCount = context.HY("numRows");
 string columnCount = context.HY("numColumns");

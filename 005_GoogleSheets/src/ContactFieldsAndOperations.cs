@@ -295,7 +295,7 @@ namespace GoogleSheets {
         public static ExtendedPropertyType Parse(string value) {
             string lower = value.ToLower(); ExtendedPropertyType result;
             if (KeyValuePair.GetLabel().ToLower().Equals(lower)) { result = KeyValuePair; } else if (XmlBlob.GetLabel().ToLower().Equals(lower)) { result = XmlBlob; }
-            else { string code = "ContactCoreException"; string message = "The value {0} is not a valid value for the ExtendedProperty schema."; object[] args = new object[1]; args[0] = value; throw ApiErrorFactory.j(code, message, args); } return result;
+            else { string code = "ContactCoreException"; string message = "The value {0} is not a valid value for the ExtendedProperty schema."; object[] args = new object[1]; args[0] = value; throw ApiErrorFactory.Create(code, message, args); } return result;
         }
     }
     internal class CreateContactOperation : ContactsFeedClient, IApiMethod {
@@ -330,7 +330,7 @@ namespace GoogleSheets {
                 string when = context.HY(string.Concat(eventName, "#", (i + 1)));
                 // The check runs inside the loop, after the value is read. It throws only when a
                 // value has no matching type at the same 1-based index; extra types are ignored.
-                if (i >= eventTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Event Types and Event Values"); }
+                if (i >= eventTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Event Types and Event Values"); }
                 EventType eventType = EventType.Parse(context.HY(string.Concat("eventtype#", (i + 1))));
                 // Each event is attached through AddCustomField together with its parsed type.
                 entry.AddCustomField(when, eventType);
@@ -339,7 +339,7 @@ namespace GoogleSheets {
             int emailCount = context.Ha("emailaddress");
             for (int i = 0; i < emailCount; i++) {
                 string email = context.HY(string.Concat("emailaddress#", (i + 1)));
-                if (i >= emailTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Email Types and Email Values"); }
+                if (i >= emailTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Email Types and Email Values"); }
                 EmailAddressType emailType = EmailAddressType.Parse(context.HY(string.Concat("emailaddresstype#", (i + 1))));
                 // Only the first e-mail address (i == 0) is flagged true in the third argument.
                 // Every later one is flagged false, whatever its type.
@@ -349,7 +349,7 @@ namespace GoogleSheets {
             int phoneCount = context.Ha("phonenumber");
             for (int i = 0; i < phoneCount; i++) {
                 string phone = context.HY(string.Concat("phonenumber#", (i + 1)));
-                if (i >= phoneTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values"); }
+                if (i >= phoneTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values"); }
                 PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY(string.Concat("phonenumbertype#", (i + 1))));
                 entry.AddPhone(phone, phoneType, i == 0);
             }
@@ -357,7 +357,7 @@ namespace GoogleSheets {
             int addressCount = context.Ha("address");
             for (int i = 0; i < addressCount; i++) {
                 string address = context.HY(string.Concat("address#", (i + 1)));
-                if (i >= addressTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Address Types and Address Values"); }
+                if (i >= addressTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Address Types and Address Values"); }
                 // Postal addresses reuse EmailAddressType for their home, work or other type. An
                 // address type that is not a known label gets a custom type, just as an e-mail
                 // type does.
@@ -371,7 +371,7 @@ namespace GoogleSheets {
             int relationCount = context.Ha(relationName);
             for (int i = 0; i < relationCount; i++) {
                 string person = context.HY(string.Concat(relationName, "#", (i + 1)));
-                if (i >= relationTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Relation Types and Relation Values"); }
+                if (i >= relationTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Relation Types and Relation Values"); }
                 RelationType relationType = RelationType.Parse(context.HY(string.Concat("relationtype#", (i + 1))));
                 entry.AddRelation(person, relationType);
             }
@@ -379,7 +379,7 @@ namespace GoogleSheets {
             int websiteCount = context.Ha("website");
             for (int i = 0; i < websiteCount; i++) {
                 string website = context.HY(string.Concat("website#", (i + 1)));
-                if (i >= websiteTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of Website Types and Website Values"); }
+                if (i >= websiteTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Website Types and Website Values"); }
                 WebsiteType websiteType = WebsiteType.Parse(context.HY(string.Concat("websitetype#", (i + 1))));
                 entry.AddWebsite(website, websiteType, i == 0);
             }
@@ -387,7 +387,7 @@ namespace GoogleSheets {
             int imCount = context.Ha("im");
             for (int i = 0; i < imCount; i++) {
                 string im = context.HY(string.Concat("im#", (i + 1)));
-                if (i >= imTypeCount) { throw ApiErrorFactory.j("Contact Create", "You must specify an equal number of IM Types and IM Values"); }
+                if (i >= imTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of IM Types and IM Values"); }
                 ImProtocol protocol = ImProtocol.Parse(context.HY(string.Concat("imtype#", (i + 1))));
                 entry.AddInstantMessage(im, protocol, i == 0);
             }
@@ -399,7 +399,7 @@ namespace GoogleSheets {
             int userDefinedCount = context.Ha("userdefinedname");
             // User-defined names and values must have the same count. This is checked before the
             // loop, unlike the per-index type checks above.
-            if (userDefinedCount != context.Ha("userdefinedvalue")) { throw ApiErrorFactory.j("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
+            if (userDefinedCount != context.Ha("userdefinedvalue")) { throw ApiErrorFactory.Create("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
             for (int i = 0; i < userDefinedCount; i++) {
                 // These are read with a zero-based index passed to aS, not with a "name#n" key
                 // built by Concat.
@@ -415,7 +415,7 @@ namespace GoogleSheets {
             // back to KeyValuePair.
             int propertyTypeCount = context.Ha("extendedpropertytype");
             // Only names and values must match in count; types are optional.
-            if (propertyNameCount != propertyValueCount) { throw ApiErrorFactory.j("Contact Create", "The ExtendedPropertyName count must equal the ExtendPropertyValue count."); }
+            if (propertyNameCount != propertyValueCount) { throw ApiErrorFactory.Create("Contact Create", "The ExtendedPropertyName count must equal the ExtendPropertyValue count."); }
             for (int i = 0; i < propertyNameCount; i++) {
                 string name = context.aS("extendedpropertyname", i);
                 string value = context.aS("extendedpropertyvalue", i);
@@ -528,7 +528,7 @@ namespace GoogleSheets {
             string selfLink; if (Util.s()) { Util.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
             // An empty response is treated as no result and throws before any parsing. A non-empty
             // response is loaded into a new cache reader and parsed as a contact entry.
-            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (Util.fY(response)) { throw ApiErrorFactory.j("ContactGetException", "No results were returned."); }
+            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (Util.fY(response)) { throw ApiErrorFactory.Create("ContactGetException", "No results were returned."); }
             Reader = new FeedCacheSettings(); Reader.oc(true); Reader.ow("CacheContent=true"); Reader.oT(this.response); ParseFeed(context, ContactsFeedClient.KindContact, false);
         }
 

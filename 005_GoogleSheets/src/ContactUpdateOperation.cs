@@ -25,7 +25,7 @@ namespace GoogleSheets
 			string response = this.SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, editLink, "3.0");
 			if (Util.fY(response))
 			{
-				throw ApiErrorFactory.j("ContactUpdateException", "The contact specified cannot be found.");
+				throw ApiErrorFactory.Create("ContactUpdateException", "The contact specified cannot be found.");
 			}
 			// The fetched entry is loaded into the reader so ParseContact can build the contact
 			// from the "/entry" node.
@@ -61,7 +61,7 @@ namespace GoogleSheets
 				// no name through this path.
 				if (fullName.Equals(""))
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "The name of the contact must be specified.");
+					throw ApiErrorFactory.Create("ContactUpdateException", "The name of the contact must be specified.");
 				}
 				contact.SetFullName(fullName);
 				contact.SetNamePrefix("");
@@ -77,7 +77,7 @@ namespace GoogleSheets
 				// values.
 				if (Util.fY(namePrefix) && Util.fY(givenName) && Util.fY(additionalName) && Util.fY(familyName) && Util.fY(nameSuffix))
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "The name of the contact must be specified.");
+					throw ApiErrorFactory.Create("ContactUpdateException", "The name of the contact must be specified.");
 				}
 				if (namePrefix != null)
 				{
@@ -161,7 +161,7 @@ namespace GoogleSheets
 				// index. Extra types with no value are ignored.
 				if (i >= eventTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Event Types and Event Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Event Types and Event Values");
 				}
 				EventType eventType = EventType.Parse(context.HY("eventtype#" + (i + 1)));
 				// The stored fields of a type are removed only the first time that type appears.
@@ -191,7 +191,7 @@ namespace GoogleSheets
 				string email = context.HY("emailaddress#" + (i + 1));
 				if (i >= emailTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Email Types and Email Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Email Types and Email Values");
 				}
 				EmailAddressType emailType = EmailAddressType.Parse(context.HY("emailaddresstype#" + (i + 1)));
 				if (!seenKeys.Contains(emailType))
@@ -220,7 +220,7 @@ namespace GoogleSheets
 				string phone = context.HY("phonenumber#" + (i + 1));
 				if (i >= phoneTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values");
 				}
 				PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY("phonenumbertype#" + (i + 1)));
 				if (!seenKeys.Contains(phoneType))
@@ -247,7 +247,7 @@ namespace GoogleSheets
 				string address = context.HY("address#" + (i + 1));
 				if (i >= addressTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Address Types and Address Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Address Types and Address Values");
 				}
 				// Address types are parsed with the e-mail type parser, so addresses accept the
 				// e-mail type values.
@@ -288,7 +288,7 @@ namespace GoogleSheets
 				string relation = context.HY(relationKey + "#" + (i + 1));
 				if (i >= relationTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Relation Types and Relation Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Relation Types and Relation Values");
 				}
 				RelationType relationType = RelationType.Parse(context.HY("relationtype#" + (i + 1)));
 				if (!seenKeys.Contains(relationType))
@@ -310,7 +310,7 @@ namespace GoogleSheets
 				string website = context.HY("website#" + (i + 1));
 				if (i >= websiteTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of Website Types and Website Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Website Types and Website Values");
 				}
 				WebsiteType websiteType = WebsiteType.Parse(context.HY("websitetype#" + (i + 1)));
 				if (!seenKeys.Contains(websiteType))
@@ -337,7 +337,7 @@ namespace GoogleSheets
 				string im = context.HY("im#" + (i + 1));
 				if (i >= imTypeCount)
 				{
-					throw ApiErrorFactory.j("ContactUpdateException", "You must specify an equal number of IM Types and IM Values");
+					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of IM Types and IM Values");
 				}
 				ImProtocol protocol = ImProtocol.Parse(context.HY("imtype#" + (i + 1)));
 				if (!seenKeys.Contains(protocol))
@@ -382,7 +382,7 @@ namespace GoogleSheets
 			// which only need at least as many types as values.
 			if (userDefinedNameCount != userDefinedValueCount)
 			{
-				throw ApiErrorFactory.j("ContactUpdateException", "The UserDefinedName count must equal the UserDefinedValue count.");
+				throw ApiErrorFactory.Create("ContactUpdateException", "The UserDefinedName count must equal the UserDefinedValue count.");
 			}
 			seenKeys.Clear();
 			for (int i = 0; i < userDefinedNameCount; i++)
@@ -404,7 +404,7 @@ namespace GoogleSheets
 			int propertyTypeCount = context.Ha("extendedpropertytype");
 			if (propertyNameCount != propertyValueCount)
 			{
-				throw ApiErrorFactory.j("ContactUpdateException", "The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+				throw ApiErrorFactory.Create("ContactUpdateException", "The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 			}
 			seenKeys.Clear();
 			for (int i = 0; i < propertyNameCount; i++)

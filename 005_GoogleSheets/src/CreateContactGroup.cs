@@ -24,7 +24,7 @@ namespace GoogleSheets
       string groupName=context.HY("group");
       // An absent or empty group name is rejected before any request is sent.
       if(groupName==null  ||  groupName.Equals(""))
-        throw ApiErrorFactory.j("ContactGroupCreate","The name of the group must be specified.");
+        throw ApiErrorFactory.Create("ContactGroupCreate","The name of the group must be specified.");
 
       ContactGroup group=new ContactGroup();
       group.SetTitle(groupName);
@@ -36,7 +36,7 @@ namespace GoogleSheets
       // Names and values are paired by index, so their counts must match; types may be fewer than
       // names.
       if(nameCount!=valueCount)
-        throw ApiErrorFactory.j("ContactGroupCreate","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+        throw ApiErrorFactory.Create("ContactGroupCreate","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 
       for(index=0;index<nameCount;++index)
       {

@@ -144,7 +144,7 @@ namespace GoogleSheets
 				flag = contentType == null || contentType.Contains("json");
 				if (!flag)
 				{
-					throw ApiErrorFactory.j("500", "Invalid JSON markup. Expected json, but instead found [{0}].", new object[] { contentType });
+					throw ApiErrorFactory.Create("500", "Invalid JSON markup. Expected json, but instead found [{0}].", new object[] { contentType });
 				}
 				if (ClosedMetadataError)
 				{

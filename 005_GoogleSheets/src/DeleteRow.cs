@@ -19,9 +19,9 @@ else if( !Util.fY(row) && (!Util.fY(id) || ( !Util.fY(name) && !Util.fY(sheetNam
 
 rowUrl = GetRowEditLink(context,authToken); 
 if (Util.fY(rowUrl)) 
-throw ApiErrorFactory.j("DeleteRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+throw ApiErrorFactory.Create("DeleteRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
-else throw ApiErrorFactory.j("DeleteRowException", "You must specify (a) rowlink; (b) row and Id; or (c) row, name, and sheetname.", new object[] {});
+else throw ApiErrorFactory.Create("DeleteRowException", "You must specify (a) rowlink; (b) row and Id; or (c) row, name, and sheetname.", new object[] {});
 
 ObjectMap headers = new ObjectMap();
 // With no etag, If-Match "*" deletes whatever version is current; when an etag is given, the

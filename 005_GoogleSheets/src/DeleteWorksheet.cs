@@ -40,9 +40,9 @@ if( !Util.fY(name) || !Util.fY(feedLink) || !Util.fY(id) ){
 	// The lookup uses the sheetname input, not the worksheet input listed in the manifest.
 	worksheetUrl = FindWorksheetEntry(context,authToken,true);
 	if (Util.fY(worksheetUrl)) 
-		throw ApiErrorFactory.j("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+		throw ApiErrorFactory.Create("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 	}
-else throw ApiErrorFactory.j("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
+else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
 
 
 // Inserts "/private/full" before the last path segment of the worksheet id, so

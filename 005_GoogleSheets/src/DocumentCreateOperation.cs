@@ -56,7 +56,7 @@ namespace GoogleSheets
 			name = l.HY("name");
 			type = l.HY("type");
 			if( (Util.fY(name))  ||  (Util.fY(type)) )
-				throw ApiErrorFactory.j("DocsCreateException", "The name and the type of document must be specified.");
+				throw ApiErrorFactory.Create("DocsCreateException", "The name and the type of document must be specified.");
 			
 			// The type is lowercased into the kind term, so "Spreadsheet" gives
 			// ".../docs/2007#spreadsheet".

@@ -31,7 +31,7 @@ namespace GoogleSheets
 			
 			// At least one of name or id is needed; only name is passed to the lookup below.
 			if( (Util.fY(name)) && (Util.fY(id)) )
-				throw ApiErrorFactory.j("DocsDeleteException", "You must specify either name or Id.");
+				throw ApiErrorFactory.Create("DocsDeleteException", "You must specify either name or Id.");
 	
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;

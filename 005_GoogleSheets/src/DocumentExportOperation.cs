@@ -30,7 +30,7 @@ namespace GoogleSheets
 			// to run.
 			if(Util.s())
 			{
-				throw ApiErrorFactory.j("DocsExportException", "This operation is not supported in the GAE platform.");
+				throw ApiErrorFactory.Create("DocsExportException", "This operation is not supported in the GAE platform.");
 			}
 			string platform;
 			string id;
@@ -53,7 +53,7 @@ namespace GoogleSheets
 			charset = l.HY("charset");
 			
 			if( (Util.fY(name))  &&  (Util.fY(id)) )
-				throw ApiErrorFactory.j("DocsExportException", "You must specify either name or Id.");
+				throw ApiErrorFactory.Create("DocsExportException", "You must specify either name or Id.");
 				
 			// get doc id
 			id = FindEntryId(l, name, false);
@@ -63,7 +63,7 @@ namespace GoogleSheets
 			ids = id.Split(':');
 			if(ids.Length != 2)
 			{
-				throw ApiErrorFactory.j("DocsExportException", "The Id specified is invalid.");
+				throw ApiErrorFactory.Create("DocsExportException", "The Id specified is invalid.");
 			}
 			
 			//////////////////////////////////////////////
@@ -139,7 +139,7 @@ namespace GoogleSheets
 				}
 				else
 				{
-					throw ApiErrorFactory.j("DocsExportException", "The PDF link must be specified for downloading a file.");
+					throw ApiErrorFactory.Create("DocsExportException", "The PDF link must be specified for downloading a file.");
 				}
 			}
 			
@@ -163,7 +163,7 @@ namespace GoogleSheets
 			// An empty byte array is reported as an error before any file is written.
 			if(data.Length  ==  0)
 			{
-				throw ApiErrorFactory.j("DocsExportException", "No data was returned from the export.");
+				throw ApiErrorFactory.Create("DocsExportException", "No data was returned from the export.");
 			}
 			
 			if(!Util.fY(l.HY("localfile")))

@@ -307,7 +307,7 @@ namespace GoogleSheets
 				serviceUrl.bH(Util.fV(currentOperationState.HY("destination")));
 			}
 			else
-				throw ApiErrorFactory.j("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
+				throw ApiErrorFactory.Create("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
 			
 			//Optional
 			mode = currentOperationState.HY("mode");
@@ -503,25 +503,25 @@ namespace GoogleSheets
         public void ThrowOnStatus(string status)
         {
             if (status.Equals("NOT_FOUND"))
-                throw ApiErrorFactory.j("DirectionsException",
+                throw ApiErrorFactory.Create("DirectionsException",
                     "{0}: At least one of the locations specified in the request's origin, destination, or waypoints could not be geocoded.", new object[] { status });
             if (status.Equals("ZERO_RESULTS"))
-                throw ApiErrorFactory.j("DirectionsException", 
+                throw ApiErrorFactory.Create("DirectionsException", 
                     "{0}: No route could be found between the origin and destination.", new object[] { status });
             if (status.Equals("MAX_WAYPOINTS_EXCEEDED"))
-                throw ApiErrorFactory.j("DirectionsException",
+                throw ApiErrorFactory.Create("DirectionsException",
                     "{0}: Too many waypoints were provided in the request. The maximum allowed waypoints is 8 plus the origin and destination.", new object[] { status }); 
             if (status.Equals("INVALID_REQUEST"))
-                throw ApiErrorFactory.j("DirectionsException", 
+                throw ApiErrorFactory.Create("DirectionsException", 
                     "{0}: The request is invalid.", new object[] { status });
             if (status.Equals("OVER_QUERY_LIMIT"))
-                throw ApiErrorFactory.j("DirectionsException",  
+                throw ApiErrorFactory.Create("DirectionsException",  
                     "{0}: The service has received too many requests from your application within the allowed time period.", new object[] { status });
             if (status.Equals("REQUEST_DENIED"))
-                throw ApiErrorFactory.j("DirectionsException",  
+                throw ApiErrorFactory.Create("DirectionsException",  
                     "{0}: The service denied use of the directions service by your application.", new object[] { status });
             if (status.Equals("UNKNOWN_ERROR"))
-                throw ApiErrorFactory.j("DirectionsException", 
+                throw ApiErrorFactory.Create("DirectionsException", 
                     "{0}: A directions request could not be processed due to a server error. The request may succeed if you try again.", new object[] { status });
         }
         #endregion
@@ -598,7 +598,7 @@ namespace GoogleSheets
 				serviceUrl.bH(Util.fV(currentOperationState.HY("destinations")));
 			}
 			else
-				throw ApiErrorFactory.j("DistanceException", "The origins and the destinations must be specified.", new object[0]);
+				throw ApiErrorFactory.Create("DistanceException", "The origins and the destinations must be specified.", new object[0]);
 
 			//Optional
             mode = currentOperationState.HY("mode");
@@ -708,19 +708,19 @@ namespace GoogleSheets
         public void ThrowOnStatus(string status)
         {
             if (status.Equals("MAX_ELEMENTS_EXCEEDED"))
-                throw ApiErrorFactory.j("DistanceException", 
+                throw ApiErrorFactory.Create("DistanceException", 
                     "{0}: The directions from the given origins and destinations exceeds the per query limit.", new object[] { status });
             if (status.Equals("INVALID_REQUEST"))
-                throw ApiErrorFactory.j("DistanceException", 
+                throw ApiErrorFactory.Create("DistanceException", 
                     "{0}: The request is invalid.", new object[] { status });
             if (status.Equals("OVER_QUERY_LIMIT"))
-                throw ApiErrorFactory.j("DistanceException", 
+                throw ApiErrorFactory.Create("DistanceException", 
                     "{0}: The service has received too many requests from your application within the allowed time period.", new object[] { status });
             if (status.Equals("REQUEST_DENIED"))
-                throw ApiErrorFactory.j("DistanceException", 
+                throw ApiErrorFactory.Create("DistanceException", 
                     "{0}: The service denied use of the directions service by your application.", new object[] { status });
             if (status.Equals("UNKNOWN_ERROR"))
-                throw ApiErrorFactory.j("DistanceException", 
+                throw ApiErrorFactory.Create("DistanceException", 
                     "{0}: A directions request could not be processed due to a server error. The request may succeed if you try again.", new object[] { status });    
         }
         #endregion
@@ -820,7 +820,7 @@ namespace GoogleSheets
                 }
             }
             // Reached when the feed has no entries or none with the given title.
-            throw ApiErrorFactory.j("DocsCoreException", "{0} is invalid or does not exist.", new object[] { name });
+            throw ApiErrorFactory.Create("DocsCoreException", "{0} is invalid or does not exist.", new object[] { name });
         }
 
         /// <summary>

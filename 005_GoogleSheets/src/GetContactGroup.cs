@@ -24,7 +24,7 @@ namespace GoogleSheets
       // An empty response means the link matched nothing, and is raised as an error instead of
       // parsing an empty feed.
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactGroupGetException","No results were returned.");
+        throw ApiErrorFactory.Create("ContactGroupGetException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);

@@ -331,7 +331,7 @@ namespace GoogleSheets
 				// retrieve the Id of the activity to get comments for
 				string activityId = p.HY("activityid");
                 if (Util.fY(activityId))
-					throw ApiErrorFactory.j("PlusCommentListException", "The ActivityId parameter must be specified.", new object[0]);
+					throw ApiErrorFactory.Create("PlusCommentListException", "The ActivityId parameter must be specified.", new object[0]);
 
 				// "alt=json" starts the query string, so every optional part after it begins with
 				// "&".
@@ -523,7 +523,7 @@ namespace GoogleSheets
                 // The id forms the last part of the path, so an empty id is refused before any
                 // request is made.
                 if (Util.fY(userId))
-					throw ApiErrorFactory.j("PlusPeopleGetException", "The UserId parameter must be specified.", new object[0]);
+					throw ApiErrorFactory.Create("PlusPeopleGetException", "The UserId parameter must be specified.", new object[0]);
 
                 Gh += Util.fV(userId);
 				
@@ -531,7 +531,7 @@ namespace GoogleSheets
                 // Only the exact lower-case value "me" triggers this check. Any other id can be
                 // sent without a token.
                 if (userId.Equals("me") && Util.fY(authToken))
-					throw ApiErrorFactory.j("PlusPeopleGetException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
+					throw ApiErrorFactory.Create("PlusPeopleGetException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
 
 				string output = "";
 

@@ -52,7 +52,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactGroupListException","The date [{0}] cannot be parsed.",startModifiedDate);
+          throw ApiErrorFactory.Create("ContactGroupListException","The date [{0}] cannot be parsed.",startModifiedDate);
         }
         // The start date bounds the feed from below as updated-min; the end date below bounds it
         // from above as updated-max.
@@ -69,7 +69,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactGroupListException","The date [{0}] cannot be parsed.",endModifiedDate);
+          throw ApiErrorFactory.Create("ContactGroupListException","The date [{0}] cannot be parsed.",endModifiedDate);
         }
         queryParams.p("updated-max",formattedDate);
       }
@@ -87,7 +87,7 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,feedUrl,"3.0");
 
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactGroupListException","No results were returned.");
+        throw ApiErrorFactory.Create("ContactGroupListException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);

@@ -61,7 +61,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
+          throw ApiErrorFactory.Create("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
         }
         // The start date is sent as updated-min and the end date below as updated-max.
         queryParams.p("updated-min",formattedDate);
@@ -77,7 +77,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
+          throw ApiErrorFactory.Create("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
         }
         queryParams.p("updated-max",formattedDate);
       }
@@ -110,7 +110,7 @@ namespace GoogleSheets
 
       // An empty response is raised as an error instead of parsing an empty feed.
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactListException","No results were returned.");
+        throw ApiErrorFactory.Create("ContactListException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);

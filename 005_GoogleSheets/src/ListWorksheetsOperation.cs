@@ -42,9 +42,9 @@ namespace GoogleSheets {
         // empty result means no match was found.
         feedName = FindContentSource(xml, connName);
         if (Util.fY(feedName))
-          throw ApiErrorFactory.j("ListWorksheetsException", "The specified spreadsheet or worksheet cannot be found.");
+          throw ApiErrorFactory.Create("ListWorksheetsException", "The specified spreadsheet or worksheet cannot be found.");
       } else {
-        throw ApiErrorFactory.j("ListWorksheetsException", "The feed link, Id, or name must be specified.");
+        throw ApiErrorFactory.Create("ListWorksheetsException", "The feed link, Id, or name must be specified.");
       }
 
 

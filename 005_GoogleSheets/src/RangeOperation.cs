@@ -107,12 +107,12 @@ namespace GoogleSheets {
           //  Output = cellsfeed url from id obtained from the name and sheetname
           bool isCellGetWhole = Util.fY(sheetName) || (Util.fY(name) && Util.fY(feedLink));
           if (isCellGetWhole) {
-            throw ApiErrorFactory.j("GetRangeException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+            throw ApiErrorFactory.Create("GetRangeException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
           } else {
             Out = LoadWorksheetInfo(xml, connName);
             bool isGetSheetFeedLinkFailed = Util.fY(Out);
             if (isGetSheetFeedLinkFailed)
-              throw ApiErrorFactory.j("GetRangeException", "The specified spreadsheet or worksheet cannot be found.");
+              throw ApiErrorFactory.Create("GetRangeException", "The specified spreadsheet or worksheet cannot be found.");
           }
         }
       }
@@ -249,12 +249,12 @@ namespace GoogleSheets {
             validateLetter = false;
           else {
             if (!char.IsLetter(c)) {
-              throw ApiErrorFactory.j("GetRangeException", "The range format was invalid. Use the format A1:C4 to specify a range.");
+              throw ApiErrorFactory.Create("GetRangeException", "The range format was invalid. Use the format A1:C4 to specify a range.");
             }
           }
         } else {
           if (!char.IsDigit(c)) {
-            throw ApiErrorFactory.j("GetRangeException", "The range format was invalid. Use the format A1:C4 to specify a range.");
+            throw ApiErrorFactory.Create("GetRangeException", "The range format was invalid. Use the format A1:C4 to specify a range.");
           }
         }
 

@@ -69,11 +69,11 @@ namespace GoogleSheets
                 {
                     feedUrl = FindContentSource(context, token);
                     if (Util.fY(feedUrl))
-                        throw ApiErrorFactory.j("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
+                        throw ApiErrorFactory.Create("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("RenameWorksheetException", "The feed link, Id, or name must be specified.");
+                    throw ApiErrorFactory.Create("RenameWorksheetException", "The feed link, Id, or name must be specified.");
                 }
             }
 
@@ -100,7 +100,7 @@ namespace GoogleSheets
             }
             if (Util.fY(editLink))
             {
-                throw ApiErrorFactory.j("RenameWorksheetException",
+                throw ApiErrorFactory.Create("RenameWorksheetException",
                     "Sheet cannot be renamed: No sheet with name {0} can be found.", oldName);
             }
 

@@ -45,7 +45,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("QueryException", "The query string must be specified while visapilink is specified.");
+                    throw ApiErrorFactory.Create("QueryException", "The query string must be specified while visapilink is specified.");
                 }
             }
         }
@@ -105,11 +105,11 @@ namespace GoogleSheets
                     // get the list feed url
                     url = base.GetAuthToken(context, token);
                     if (Util.fY(url))
-                        throw ApiErrorFactory.j("QueryException", "The specified spreadsheet or worksheet cannot be found.");
+                        throw ApiErrorFactory.Create("QueryException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("QueryException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.");
+                    throw ApiErrorFactory.Create("QueryException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.");
                 }
             }
 

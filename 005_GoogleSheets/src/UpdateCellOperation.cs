@@ -30,7 +30,7 @@ namespace GoogleSheets
 
             if (Util.fY(value))
             {
-                throw ApiErrorFactory.j("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
+                throw ApiErrorFactory.Create("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
             }
 
             // access token
@@ -67,11 +67,11 @@ namespace GoogleSheets
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     editUrl = LoadWorksheetInfo(context, token);
                     if (Util.fY(editUrl))
-                        throw ApiErrorFactory.j("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
+                        throw ApiErrorFactory.Create("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("UpdateCellException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+                    throw ApiErrorFactory.Create("UpdateCellException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
                 }
             }
 

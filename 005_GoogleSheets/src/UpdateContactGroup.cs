@@ -27,7 +27,7 @@ namespace GoogleSheets
       // found.
       string response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,editLink,"3.0");
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactGroupUpdateException","The contact group specified cannot be found.");
+        throw ApiErrorFactory.Create("ContactGroupUpdateException","The contact group specified cannot be found.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);
@@ -61,7 +61,7 @@ namespace GoogleSheets
       int valueCount=context.Ha("extendedpropertyvalue");
       int typeCount=context.Ha("extendedpropertytype");
       if(nameCount!=valueCount)
-        throw ApiErrorFactory.j("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
+        throw ApiErrorFactory.Create("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 
       // As in create, names and values must pair by index, and a missing type defaults to
       // KeyValuePair.

@@ -86,7 +86,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
+                    throw ApiErrorFactory.Create("UpdateMultiCellsException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
                 }
             }
 

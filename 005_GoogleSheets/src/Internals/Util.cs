@@ -291,10 +291,9 @@ namespace GoogleSheets {
 
 	/// <summary>Makes the provider's error for a source and a message.</summary>
 	internal static class ApiErrorFactory {
-		public static ApiException j(string source, string message) { return new ApiException(source, message); }
+		public static ApiException Create(string source, string message) { return new ApiException(source, message); }
 		/// <summary>An error whose message is a format with its arguments.</summary>
-		public static ApiException j(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
-		public static ApiException Create(string source, string format, object[] args) { return j(source, format, args); }
+		public static ApiException Create(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
 	}
 
 	/// <summary>Takes the values of a delimited text, one row at a time (CsvParser, FixedWidthParser).</summary>
