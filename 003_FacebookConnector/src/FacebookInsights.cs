@@ -210,7 +210,7 @@ namespace FacebookConnector
                 {
                     Context.eB("Description", row.k("description"));
                 }
-                ObjectList2 valueKeys = row.r("values_value_*");
+                ObjectList valueKeys = row.r("values_value_*");
                 if (valueKeys.d() > 0)
                 {
                     for (int k = 0; k < valueKeys.d(); k++)

@@ -797,7 +797,7 @@ namespace FacebookConnector {
 			}
 			var result = new ItemList<ResultRow>();
 			for (int index = 0; index < tables.x(); index++) {
-				var values = new ObjectList2(tablesViewsColumnIndex.G());
+				var values = new ObjectList(tablesViewsColumnIndex.G());
 				var tableInfo = tables.T(index);
 				values.Add(tableInfo.GetCatalogName());
 				values.Add(tableInfo.GetSchemaName());

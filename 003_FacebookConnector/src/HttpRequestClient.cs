@@ -70,7 +70,7 @@ namespace FacebookConnector
     private long transferredDataLimit = 0;
     protected internal byte[] RequestHeaderBytes = (byte[]) null;
     protected internal ByteBuffer UploadBuffer = (ByteBuffer) null;
-    private ObjectList2 cookies = new ObjectList2();
+    private ObjectList cookies = new ObjectList();
     private string httpCookies = "";
     private ByteBuffer responseHeaderText = new ByteBuffer();
     private ByteBuffer responseBody = new ByteBuffer();
@@ -78,7 +78,7 @@ namespace FacebookConnector
     private IHttpEventSink eventSink = (IHttpEventSink) null;
     private int maxCookies = -1;
     private int maxHeaders = -1;
-    protected internal ObjectList2 RequestHeaders = new ObjectList2();
+    protected internal ObjectList RequestHeaders = new ObjectList();
     private GzipDecompressor decompressor = (GzipDecompressor) null;
     private int compressionKind = -1;
     private ByteStream decompressedData = (ByteStream) null;
@@ -171,14 +171,14 @@ namespace FacebookConnector
       this.transferredDataLimit = 0L;
       this.RequestHeaderBytes = (byte[]) null;
       this.UploadBuffer = (ByteBuffer) null;
-      this.cookies = new ObjectList2();
+      this.cookies = new ObjectList();
       this.httpCookies = "";
       this.responseHeaderText = new ByteBuffer();
       this.responseBody = new ByteBuffer();
       this.ProxySettingsInstance = new ProxySettings();
       this.maxCookies = -1;
       this.maxHeaders = -1;
-      this.RequestHeaders = new ObjectList2();
+      this.RequestHeaders = new ObjectList();
       this.decompressor = (GzipDecompressor) null;
       this.compressionKind = -1;
       this.decompressedData = (ByteStream) null;
@@ -284,7 +284,7 @@ namespace FacebookConnector
     {
       if (this.keepCookiesOnUrlChange || this.cookies.d() == 0)
         return;
-      ObjectList2 list = new ObjectList2();
+      ObjectList list = new ObjectList();
       for (int index = 0; index < this.cookies.d(); ++index)
       {
         HttpCookie cookie = (HttpCookie) this.cookies.O(index);
@@ -645,7 +645,7 @@ namespace FacebookConnector
           str1 = StringHelper.u(ab, 0, num1 + "\r\n".Length);
           str2 = StringHelper.V(ab, num1 + "\r\n".Length);
         }
-        ObjectList2 headerList = new ObjectList2();
+        ObjectList headerList = new ObjectList();
         DIR.y(headerList, str2);
         bool flag = false;
         for (int index1 = 0; index1 < headerList.d(); ++index1)
@@ -687,9 +687,9 @@ namespace FacebookConnector
     /// then the HTTP/1 header lines without Host, since :authority replaces it. RequestHeaderBytes
     /// is rebuilt from this list so SentHeaders shows what was actually sent.
     /// </summary>
-    private ObjectList2 BuildHttp2Headers(string ab)
+    private ObjectList BuildHttp2Headers(string ab)
     {
-      ObjectList2 headerList = new ObjectList2();
+      ObjectList headerList = new ObjectList();
       headerList.Add((object) ":method");
       headerList.Add((object) ab.ToUpper());
       headerList.Add((object) ":scheme");
@@ -790,7 +790,7 @@ namespace FacebookConnector
       // track bytes actually written. This requires a Content-Length or chunked mode.
       httpWebRequest.AllowWriteStreamBuffering = false;
       this.RequestHeaderBytes = this.GetRequestBytes(ab);
-      ObjectList2 headerList = new ObjectList2();
+      ObjectList headerList = new ObjectList();
       DIR.y(headerList, this.BuildRequestHeaders(ab, false));
       foreach (HttpHeader header in headerList)
       {
@@ -1326,7 +1326,7 @@ namespace FacebookConnector
           long length = 0;
           if (ac && this.ShouldSendBody())
             length = this.H() + (long) this.postData.Length;
-          ObjectList2 ab1 = this.BuildHttp2Headers(ab);
+          ObjectList ab1 = this.BuildHttp2Headers(ab);
           // The end-of-stream flag goes on the HEADERS frame when there is no body; otherwise an
           // empty final DATA frame closes the stream.
           this.http2Session.Rt(ab1, length == 0L);
@@ -2153,8 +2153,8 @@ namespace FacebookConnector
     {
       if (ab == 0)
       {
-        string str = (string) ((ObjectList2) ac).O(0);
-        string headerValue = (string) ((ObjectList2) ac).O(1);
+        string str = (string) ((ObjectList) ac).O(0);
+        string headerValue = (string) ((ObjectList) ac).O(1);
         byte[] bytes = TextHelper.jb(str + ":" + headerValue);
         this.responseHeaderText.q(bytes).I(HttpConnectionBase.c);
         if (this.logLevel >= 3)

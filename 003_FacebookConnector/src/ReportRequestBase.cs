@@ -7,7 +7,7 @@ namespace FacebookConnector
     {
 		protected internal static string[] TargetParameterNames = { "Target", "Period", "FromDateTime", "ToDateTime", "offset", "Mailbox", "Distance", "TaggedUser", "LocationUser" };
 
-		protected internal ObjectList2 Rows = new ObjectList2();
+		protected internal ObjectList Rows = new ObjectList();
 
 		protected internal SqlParser Query = null;
 		protected internal QueryParameterCollection Parameters = null;
@@ -132,7 +132,7 @@ namespace FacebookConnector
 		{
 			if (Rows == null)
 			{
-				Rows = new ObjectList2();
+				Rows = new ObjectList();
 			}
 			else
 			{
@@ -462,7 +462,7 @@ namespace FacebookConnector
 
                 bool hasNextPage = true;
                 String nextPage = "";
-                ObjectList2 collected = new ObjectList2();
+                ObjectList collected = new ObjectList();
 
                 Options.k(targetKey, target);
 

@@ -28,10 +28,10 @@ namespace FacebookConnector {
     private bool leafOnly;
     private bool keepFirstValue;
     protected internal NameValueTable NameIndexes;
-    protected internal ObjectList2 RootLevels;
-    protected internal ObjectList2 CompletedRows;
-    protected internal ObjectList2 CurrentRow;
-    protected internal ObjectList2 ArrayRow;
+    protected internal ObjectList RootLevels;
+    protected internal ObjectList CompletedRows;
+    protected internal ObjectList CurrentRow;
+    protected internal ObjectList ArrayRow;
     protected internal TextBuilder ValueBuilder;
     protected internal bool ValueIsNull;
     protected internal TextBuilder PrimaryPathBuilder;
@@ -155,14 +155,14 @@ namespace FacebookConnector {
         while (cursor.wD()) {
           string name = (string)cursor.wf();
           foreach (string value in PendingArrayValues.H(name)) {
-            PutValue((ObjectList2)RootLevels.O(row), name, value);
+            PutValue((ObjectList)RootLevels.O(row), name, value);
           }
         }
         if (concatEnabled) {
           cursor = DefaultValueBuilders.M();
           while (cursor.wD()) {
             string name = (string)cursor.wf();
-            PutValue((ObjectList2)RootLevels.O(row), name, DefaultValueBuilders.H(name).ToString());
+            PutValue((ObjectList)RootLevels.O(row), name, DefaultValueBuilders.H(name).ToString());
           }
         }
       }
@@ -199,13 +199,13 @@ namespace FacebookConnector {
         }
         if (IsAttributeMode()) {
           node.wg(true);
-          node.wU((ObjectList2)RootLevels.O(row));
+          node.wU((ObjectList)RootLevels.O(row));
           node.wX(indexes);
         } else {
           node.wK("*");
           IParameterBag property = NodeBuilder.iX();
           KeyCursor cursor = indexes.y();
-          ObjectList2 values = (ObjectList2)RootLevels.O(row);
+          ObjectList values = (ObjectList)RootLevels.O(row);
           int count = values.d();
           while (cursor.wD()) {
             string name = (string)cursor.wf();
@@ -213,8 +213,8 @@ namespace FacebookConnector {
             // Rows created before later names appeared are shorter than the index map, so offsets
             // past the row end are skipped rather than read.
             if (offset < count) {
-              if (values.O(offset) is ObjectList2) {
-                property.hw(name, (ObjectList2)values.O(offset));
+              if (values.O(offset) is ObjectList) {
+                property.hw(name, (ObjectList)values.O(offset));
               } else {
                 property.hQ(name, (string)values.O(offset));
               }
@@ -660,8 +660,8 @@ namespace FacebookConnector {
               WriteNamedValue(elementNameColumn, arrayElementName);
             }
             for (int order = 0; order < CompletedRows.d(); order++) {
-              ObjectList2 merged = new ObjectList2();
-              ObjectList2 nested = (ObjectList2)CompletedRows.O(order);
+              ObjectList merged = new ObjectList();
+              ObjectList nested = (ObjectList)CompletedRows.O(order);
               merged.S(CurrentRow);
               int size = nested.d();
               if (size > CurrentRow.d()) {
@@ -675,21 +675,21 @@ namespace FacebookConnector {
                   merged.r(nested.O(i), i);
                 } else if (nested.O(i) != null) {
                   object existing = merged.O(i);
-                  if (existing is ObjectList2) {
-                    ObjectList2 copy = new ObjectList2();
-                    copy.S((ObjectList2)existing);
+                  if (existing is ObjectList) {
+                    ObjectList copy = new ObjectList();
+                    copy.S((ObjectList)existing);
                     merged.r(copy, i);
                     existing = copy;
-                    if (nested.O(i) is ObjectList2) {
-                      ((ObjectList2)existing).S((ObjectList2)nested.O(i));
+                    if (nested.O(i) is ObjectList) {
+                      ((ObjectList)existing).S((ObjectList)nested.O(i));
                     } else {
-                      ((ObjectList2)existing).Add((string)nested.O(i));
+                      ((ObjectList)existing).Add((string)nested.O(i));
                     }
                   } else {
-                    ObjectList2 values = new ObjectList2();
+                    ObjectList values = new ObjectList();
                     values.Add((string)existing);
-                    if (nested.O(i) is ObjectList2) {
-                      values.S((ObjectList2)nested.O(i));
+                    if (nested.O(i) is ObjectList) {
+                      values.S((ObjectList)nested.O(i));
                     } else {
                       values.Add((string)nested.O(i));
                     }
@@ -699,7 +699,7 @@ namespace FacebookConnector {
               }
               RootLevels.Add(merged);
             }
-            CompletedRows = new ObjectList2();
+            CompletedRows = new ObjectList();
           } else if (keepRowsWithoutArrays || !nestedArraysEnabled) {
             if (Strings.vN(WildcardPath) || !(ArrayOwnerPath + "/*").Equals(WildcardPath)) {
               CurrentRow.k(NameIndexes.G());
@@ -715,7 +715,7 @@ namespace FacebookConnector {
           if (batchSize > 0 && RootLevels.d() > batchSize) {
             FlushRows(true);
           }
-          CurrentRow = new ObjectList2();
+          CurrentRow = new ObjectList();
           PendingIndexes.Clear();
           hasPendingIndex = false;
           if (!Strings.vN(WildcardPath)) {
@@ -731,7 +731,7 @@ namespace FacebookConnector {
           HasPendingArray = false;
           PendingPath = "";
           CompletedRows.Add(ArrayRow);
-          ArrayRow = new ObjectList2();
+          ArrayRow = new ObjectList();
           PendingIndexes.Clear();
           hasPendingIndex = false;
         }
@@ -818,7 +818,7 @@ namespace FacebookConnector {
     /// Stores a value in the row slot assigned to the key. The first time a key is seen it gets the
     /// next free index, so slot numbers are stable for the whole run and shared by every row.
     /// </summary>
-    private void PutValue(ObjectList2 element, String key, String value) {
+    private void PutValue(ObjectList element, String key, String value) {
       int addr;
       object addressMapObj = NameIndexes.M(key);
       if (addressMapObj == null) {
@@ -839,7 +839,7 @@ namespace FacebookConnector {
         // earlier null occurrence is not lost.
         int index = hasPendingIndex ? PendingIndexes.IndexOf(addr) : -1;
         if (index >= 0) {
-          ObjectList2 ary = new ObjectList2();
+          ObjectList ary = new ObjectList();
           ary.Add(null);
           ary.Add(value);
           element.r(ary, addr);
@@ -855,10 +855,10 @@ namespace FacebookConnector {
             hasPendingIndex = true;
           }
         }
-      } else if (staticContent is ObjectList2) {
-        ((ObjectList2)staticContent).Add(value);
+      } else if (staticContent is ObjectList) {
+        ((ObjectList)staticContent).Add(value);
       } else if (!keepFirstValue) {
-        ObjectList2 ary = new ObjectList2();
+        ObjectList ary = new ObjectList();
         ary.Add((string)staticContent);
         ary.Add(value);
         element.r(ary, addr);

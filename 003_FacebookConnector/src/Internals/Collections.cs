@@ -228,19 +228,14 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The list of objects under the name the XML readers give it.</summary>
-	internal class ObjectList : ObjectList2
-	{
-	}
-
 	/// <summary>A list of objects (a row's values, headers): d and O read, Add adds.</summary>
-	internal class ObjectList2 : List<object>
+	internal class ObjectList : List<object>
 	{
-		public ObjectList2()
+		public ObjectList()
 		{
 		}
 
-		public ObjectList2(int capacity) : base(capacity)
+		public ObjectList(int capacity) : base(capacity)
 		{
 		}
 
@@ -262,7 +257,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>Adds the items of another list (S).</summary>
-		public void S(ObjectList2 items)
+		public void S(ObjectList items)
 		{
 			AddRange(items);
 		}

@@ -225,9 +225,9 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The names that match a pattern with * wildcards (r).</summary>
-		public ObjectList2 r(string pattern)
+		public ObjectList r(string pattern)
 		{
-			ObjectList2 names = new ObjectList2();
+			ObjectList names = new ObjectList();
 			names.AddRange(values.GetNamesLike(pattern));
 			return names;
 		}

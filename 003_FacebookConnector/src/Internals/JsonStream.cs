@@ -524,10 +524,10 @@ namespace FacebookConnector
 				return;
 			}
 			int position = (int)at;
-			ObjectList2 list = values[position] as ObjectList2;
+			ObjectList list = values[position] as ObjectList;
 			if (list == null)
 			{
-				list = new ObjectList2();
+				list = new ObjectList();
 				list.Add(values[position]);
 				values[position] = list;
 			}
@@ -681,7 +681,7 @@ namespace FacebookConnector
 			foreach (KeyValuePair<string, object> entry in names)
 			{
 				object value = values[(int)entry.Value];
-				ObjectList2 list = value as ObjectList2;
+				ObjectList list = value as ObjectList;
 				if (list == null)
 				{
 					row.hQ(entry.Key, (string)value);

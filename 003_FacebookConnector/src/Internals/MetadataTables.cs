@@ -378,9 +378,9 @@ namespace FacebookConnector
 	internal sealed class RowSourceOptions
 	{
 		private readonly NameValueTable map;
-		private readonly ObjectList2 values;
+		private readonly ObjectList values;
 
-		public RowSourceOptions(bool ignoreCase, NameValueTable map, ObjectList2 values, ObjectList2 extra)
+		public RowSourceOptions(bool ignoreCase, NameValueTable map, ObjectList values, ObjectList extra)
 		{
 			this.map = map;
 			this.values = values;
