@@ -1953,14 +1953,14 @@ namespace FacebookConnector {
 		/// a 400 is thrown.
 		/// </summary>
 		private String[] GetCriteriaValues(SqlQueryStatement statement, String columnName, QueryParameterCollection parameters) {
-			var expressions = CriteriaResolver.u(statement.GetCriteria(), columnName);
+			var expressions = CriteriaResolver.RightSides(statement.GetCriteria(), columnName);
 			if (expressions == null || expressions.Length == 0) {
 				return null;
 			}
 			var values = new String[expressions.Length];
 			for (int j = 0; j < expressions.Length; j++) {
 				if (SqlHelper.IsParameter(expressions[j])) {
-					var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
+					var queryParameter = CriteriaResolver.FindParameter(parameters, ((SqlValueExpression)expressions[j]).GetParameterName());
 					if (queryParameter == null) {
 						throw MetadataErrorFactory.Create(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]
 						{
@@ -2007,14 +2007,14 @@ namespace FacebookConnector {
 		/// 400.
 		/// </summary>
 		private String EvaluateCriteriaValue(SqlQueryStatement statement, String columnName, QueryParameterCollection parameters, bool pattern) {
-			var sqlExpression = CriteriaResolver.G(statement.GetCriteria(), columnName, pattern);
+			var sqlExpression = CriteriaResolver.FirstRightSide(statement.GetCriteria(), columnName, pattern);
             if(sqlExpression == null)
             {
 				return null;
             }
 			else if(SqlHelper.IsParameter(sqlExpression))
             {
-				var queryParameter = CriteriaResolver.V(parameters, ((SqlValueExpression)sqlExpression).GetParameterName());
+				var queryParameter = CriteriaResolver.FindParameter(parameters, ((SqlValueExpression)sqlExpression).GetParameterName());
 				if (queryParameter == null)
 				{
 					throw MetadataErrorFactory.Create(400, MessageFormatter.H("Parameter {0} was not found in the parameter collection.", new Object[]

@@ -303,19 +303,20 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The criteria of a metadata query: u gives the right sides of every criterion on a column,
-	/// G the first (LIKE only when a pattern is asked), V the parameter a placeholder names.
+	/// The criteria of a metadata query: RightSides gives the right sides of every criterion on a
+	/// column, FirstRightSide the first (LIKE only when a pattern is asked), FindParameter the
+	/// parameter a placeholder names.
 	/// </summary>
 	internal static class CriteriaResolver
 	{
-		public static SqlExpression[] u(SqlConditionNode condition, string columnName)
+		public static SqlExpression[] RightSides(SqlConditionNode condition, string columnName)
 		{
 			List<SqlExpression> values = new List<SqlExpression>();
 			Walk(condition, columnName, false, values, false);
 			return condition == null ? null : values.ToArray();
 		}
 
-		public static SqlExpression G(SqlConditionNode condition, string columnName, bool likeOnly)
+		public static SqlExpression FirstRightSide(SqlConditionNode condition, string columnName, bool likeOnly)
 		{
 			List<SqlExpression> values = new List<SqlExpression>();
 			Walk(condition, columnName, likeOnly, values, true);
@@ -353,7 +354,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The parameter of a name; a leading '@' on either side is ignored.</summary>
-		public static QueryParameter V(QueryParameterCollection parameters, string name)
+		public static QueryParameter FindParameter(QueryParameterCollection parameters, string name)
 		{
 			if (parameters == null || name == null)
 			{
