@@ -609,7 +609,7 @@ namespace GoogleSheets
 			{
 				entryPassword = passwordHolder[0];
 			}
-			EntryHeader header = BuildEntryHeader(((ArchiveEntry)c.I(index)).u(), ((ArchiveEntry)c.I(index)).C(), attributes, ((ArchiveEntry)c.I(index)).h(), ((ArchiveEntry)c.I(index)).Rh(), TimeConverter.W(((ArchiveEntry)c.I(index)).F()), writer, ((ArchiveEntry)c.I(index)).A(), entryPassword, ((ArchiveEntry)c.s(index)).R(), ((ArchiveEntry)c.s(index)).p(), ((ArchiveEntry)c.s(index)).m(), ((ArchiveEntry)c.s(index)).RR());
+			EntryHeader header = BuildEntryHeader(((ArchiveEntry)c.I(index)).u(), ((ArchiveEntry)c.I(index)).C(), attributes, ((ArchiveEntry)c.I(index)).h(), ((ArchiveEntry)c.I(index)).Rh(), TimeConverter.ToEpochMillis(((ArchiveEntry)c.I(index)).F()), writer, ((ArchiveEntry)c.I(index)).A(), entryPassword, ((ArchiveEntry)c.s(index)).R(), ((ArchiveEntry)c.s(index)).p(), ((ArchiveEntry)c.s(index)).m(), ((ArchiveEntry)c.s(index)).RR());
 			// Results are copied back to the entry only when not cancelled, because the header is
 			// null after a cancel.
 			if (!cgt)
@@ -797,7 +797,7 @@ namespace GoogleSheets
 			{
 				EntryHeader header = saver.W(index);
 				bM();
-				((ArchiveEntry)c.I(index)).p(TimeConverter.R(header.tR()));
+				((ArchiveEntry)c.I(index)).p(TimeConverter.FromEpochMillis(header.tR()));
 				((ArchiveEntry)c.I(index)).v(RU(header.W()).Replace('\u00A0', 'á'));
 				((ArchiveEntry)c.I(index)).ya(z(header.W()).Replace('\u00A0', 'á'));
 				((ArchiveEntry)c.I(index)).C(header.C());

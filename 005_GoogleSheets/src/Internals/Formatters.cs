@@ -45,7 +45,7 @@ namespace GoogleSheets {
 		public FilePath(string path) { this.path = path; }
 		public string A() { return Path.GetFullPath(path); }
 		/// <summary>The zip component's: last written (milliseconds since 1970), length (0 when absent), exists, folders made, deleted.</summary>
-		public long t() { return TimeConverter.W(File.GetLastWriteTime(A())); }
+		public long t() { return TimeConverter.ToEpochMillis(File.GetLastWriteTime(A())); }
 		public long L() { return !string.IsNullOrEmpty(path) && File.Exists(A()) ? new FileInfo(A()).Length : 0; }
 		public bool K() { return !string.IsNullOrEmpty(path) && File.Exists(A()) || Directory.Exists(A()); }
 		public bool h() { return Directory.CreateDirectory(A()).Exists; }

@@ -211,7 +211,7 @@ namespace GoogleSheets {
 				File.Delete(target);
 				return false;
 			}
-			File.SetLastWriteTimeUtc(target, TimeConverter.R(modified).ToUniversalTime());
+			File.SetLastWriteTimeUtc(target, TimeConverter.FromEpochMillis(modified).ToUniversalTime());
 			return true;
 		}
 	}
@@ -327,13 +327,13 @@ namespace GoogleSheets {
 
 		public EntryHeader(string name) {
 			Name = name ?? "";
-			Modified = TimeConverter.W(DateTime.Now);
+			Modified = TimeConverter.ToEpochMillis(DateTime.Now);
 		}
 
 		public string W() { return Name; }
 		public void tR(long value) { Modified = value; }
 		public long tR() { return Modified; }
-		public void tM() { Modified = TimeConverter.W(DateTime.Now); }
+		public void tM() { Modified = TimeConverter.ToEpochMillis(DateTime.Now); }
 		public void tC(int value) { Attributes = value; }
 		public int ti() { return Attributes; }
 		public void tF(string value) { Comment = value ?? ""; }
@@ -521,21 +521,21 @@ namespace GoogleSheets {
 		public static readonly byte[] bzn = new byte[0];
 	}
 
-	/// <summary>Times as milliseconds since 1970 (W) and back (R, local time).</summary>
+	/// <summary>Times as milliseconds since 1970 (ToEpochMillis) and back (FromEpochMillis, local time).</summary>
 	internal static class TimeConverter {
 		private static readonly DateTime Epoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
-		public static long W(DateTime time) { return (long)(time.ToUniversalTime() - Epoch).TotalMilliseconds; }
-		public static DateTime R(long milliseconds) { return Epoch.AddMilliseconds(milliseconds).ToLocalTime(); }
+		public static long ToEpochMillis(DateTime time) { return (long)(time.ToUniversalTime() - Epoch).TotalMilliseconds; }
+		public static DateTime FromEpochMillis(long milliseconds) { return Epoch.AddMilliseconds(milliseconds).ToLocalTime(); }
 
 		internal static uint ToDos(long milliseconds) {
-			DateTime time = R(milliseconds);
+			DateTime time = FromEpochMillis(milliseconds);
 			if (time.Year < 1980) time = new DateTime(1980, 1, 1);
 			return (uint)(((time.Year - 1980) << 25) | (time.Month << 21) | (time.Day << 16) | (time.Hour << 11) | (time.Minute << 5) | (time.Second / 2));
 		}
 
 		internal static long FromDos(uint dos) {
 			try {
-				return W(new DateTime((int)(dos >> 25) + 1980, (int)(dos >> 21) & 15, (int)(dos >> 16) & 31, (int)(dos >> 11) & 31, (int)(dos >> 5) & 63, (int)(dos & 31) * 2, DateTimeKind.Local));
+				return ToEpochMillis(new DateTime((int)(dos >> 25) + 1980, (int)(dos >> 21) & 15, (int)(dos >> 16) & 31, (int)(dos >> 11) & 31, (int)(dos >> 5) & 63, (int)(dos & 31) * 2, DateTimeKind.Local));
 			} catch (ArgumentException) {
 				return 0;
 			}
