@@ -1024,8 +1024,8 @@ namespace GoogleSheets {
           ae.K("The following error occurred while processing the Permission item at index ");
           ae.E(ab);
           ae.j(": ");
-          ae.j(ComponentException.A(ad));
-          throw new ComponentException(ComponentException.p(ad), ae.W());
+          ae.j(ComponentException.GetMessage(ad));
+          throw new ComponentException(ComponentException.CodeOf(ad), ae.W());
         }
         ab++;
       }
@@ -2273,7 +2273,7 @@ namespace GoogleSheets {
             uploadStream.Close();
           }
           catch (System.Exception aj) {
-            throw new ComponentException(651, "Error when closing stream: " + ComponentException.A(aj));
+            throw new ComponentException(651, "Error when closing stream: " + ComponentException.GetMessage(aj));
           }
         }
         al = uploadStream != null || localFilePath.u() <= 0 && A(ac) <= 0 || ad == null;
@@ -2282,7 +2282,7 @@ namespace GoogleSheets {
             ad.Close();
           }
           catch (System.IO.IOException ak) {
-            throw new ComponentException(638, "Error when closing file: " + ComponentException.A(ak));
+            throw new ComponentException(638, "Error when closing file: " + ComponentException.GetMessage(ak));
           }
         }
       }
@@ -2305,10 +2305,10 @@ namespace GoogleSheets {
           catch (System.IO.IOException aj) {
             al = !(uploadStream != null);
             if (!al) {
-              throw new ComponentException(651, "Error when reading stream: " + ComponentException.A(aj));
+              throw new ComponentException(651, "Error when reading stream: " + ComponentException.GetMessage(aj));
             }
             else {
-              throw new ComponentException(639, "Error when reading file: " + ComponentException.A(aj));
+              throw new ComponentException(639, "Error when reading file: " + ComponentException.GetMessage(aj));
             }
           }
           ae.n(ah, ai);

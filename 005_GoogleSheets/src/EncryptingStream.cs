@@ -53,7 +53,7 @@ namespace GoogleSheets
     else {
      output.Write(this.transform.TransformFinalBlock(this.buffer, 0, count)); }
    } catch(Exception ex) {
-    throw new CryptoException(2801, "Error Encrypting data: "+CryptoException.A(ex)); }
+    throw new CryptoException(2801, "Error Encrypting data: "+CryptoException.GetMessage(ex)); }
    // The count is reset only on success; after a failure the buffered bytes remain.
    count = 0; }
   public override void Close() {

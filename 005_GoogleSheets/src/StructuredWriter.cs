@@ -226,7 +226,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ComponentException(305, "Can't read file \"" + this.inputPath + "\": " + ComponentException.A(ex));
+                    throw new ComponentException(305, "Can't read file \"" + this.inputPath + "\": " + ComponentException.GetMessage(ex));
                 }
                 finally
                 {
@@ -918,7 +918,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.A(ex));
+                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.GetMessage(ex));
                 }
             }
             else
@@ -940,7 +940,7 @@ namespace GoogleSheets
                 }
                 catch (System.IO.IOException ex)
                 {
-                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.A(ex));
+                    throw new ComponentException(305, "Cannot write file \"" + this.outputPath + "\": " + ComponentException.GetMessage(ex));
                 }
             }
             else

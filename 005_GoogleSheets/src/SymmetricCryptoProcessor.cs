@@ -687,7 +687,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ComponentException(305, "An I/O exception has occurred: " + ComponentException.A(ex));
+						throw new ComponentException(305, "An I/O exception has occurred: " + ComponentException.GetMessage(ex));
 					}
 				}
 				else
@@ -728,7 +728,7 @@ namespace GoogleSheets
 					}
 					catch (FileNotFoundException ex)
 					{
-						throw new ComponentException(306, "An I/O exception has occurred: " + ComponentException.A(ex));
+						throw new ComponentException(306, "An I/O exception has occurred: " + ComponentException.GetMessage(ex));
 					}
 				}
 				else
@@ -972,7 +972,7 @@ namespace GoogleSheets
 							}
 							catch (CryptographicException ex)
 							{
-								throw new ComponentException(125, ComponentException.A(ex));
+								throw new ComponentException(125, ComponentException.GetMessage(ex));
 							}
 
 						}
@@ -988,7 +988,7 @@ namespace GoogleSheets
 						}
 						catch (CryptographicException ex)
 						{
-							throw new ComponentException(125, ComponentException.A(ex));
+							throw new ComponentException(125, ComponentException.GetMessage(ex));
 						}
 
 					}
@@ -1150,7 +1150,7 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					throw new ComponentException(0, ComponentException.A(ex));
+					throw new ComponentException(0, ComponentException.GetMessage(ex));
 				}
 
 				pendingBuffer.g(count);
@@ -1180,14 +1180,14 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					int code = ComponentException.p(ex);
+					int code = ComponentException.CodeOf(ex);
 					flag = !(code == 2001);
 					if (!flag)
 					{
 						throw new ComponentException(128, "Invalid cipher text.");
 					}
 
-					throw new ComponentException(code, ComponentException.A(ex));
+					throw new ComponentException(code, ComponentException.GetMessage(ex));
 				}
 
 				ResetProcessingState();
@@ -1277,7 +1277,7 @@ namespace GoogleSheets
 			}
 			catch (IOException ex)
 			{
-				throw new ComponentException(104, "An I/O exception has occurred: " + ComponentException.A(ex));
+				throw new ComponentException(104, "An I/O exception has occurred: " + ComponentException.GetMessage(ex));
 			}
 			finally
 			{

@@ -16,10 +16,9 @@ namespace GoogleSheets {
 		public int L() { return code; }
 		public string GetMessageText() { return Message; }
 		/// <summary>The message of an exception.</summary>
-		public static string A(Exception e) { return e == null ? "" : e.Message; }
-		public static string GetMessage(Exception e) { return A(e); }
+		public static string GetMessage(Exception e) { return e == null ? "" : e.Message; }
 		/// <summary>The code of an error: its own code, 2001 for a cipher text that does not decrypt, else 0.</summary>
-		public static int p(Exception e) {
+		public static int CodeOf(Exception e) {
 			if (e is ComponentException) return ((ComponentException)e).GetCode();
 			return e is System.Security.Cryptography.CryptographicException ? 2001 : 0;
 		}
