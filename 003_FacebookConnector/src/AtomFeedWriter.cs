@@ -26,8 +26,8 @@ namespace FacebookConnector
 
         buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        buffer.Fg(Indent + "<code>" + PathUtil.E(e.L()) + "</code>\r\n");
-        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.E(e.k()) + "</message>\r\n");
+        buffer.Fg(Indent + "<code>" + PathUtil.EscapeXml(e.L()) + "</code>\r\n");
+        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.EscapeXml(e.k()) + "</message>\r\n");
         buffer.Fg ("</error>");
 
         FlushResponse(dt, 400);
@@ -97,7 +97,7 @@ namespace FacebookConnector
         if (nval != null)
         {
           buffer.Fg(Indent2 + "<" + name + ">");
-          buffer.Fg(PathUtil.E(nval));
+          buffer.Fg(PathUtil.EscapeXml(nval));
           buffer.Fg("</" + name + ">\r\n");
         }
         else
@@ -124,7 +124,7 @@ namespace FacebookConnector
     {
       try
       {
-        HttpResponse r = CurrentContext2.y();
+        HttpResponse r = CurrentWebRequest.GetResponse();
 
         if (r != null)
         {
@@ -136,7 +136,7 @@ namespace FacebookConnector
 
         ByteStream resp = context.aqn;
 
-        bytes = BytesUtil.E(buffer.ToString());
+        bytes = BytesUtil.Utf8Bytes(buffer.ToString());
 
         if (resp != null)
         {
@@ -149,7 +149,7 @@ namespace FacebookConnector
       catch (System.Exception ex)
       {
         throw new DateException("mirorel:ds_response", "Unable to write an ATOM feed to the response stream." + 
-                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+                                  "The write failed because of the following error." + ErrorUtil.MessageOf(ex));
       }
     }
   }

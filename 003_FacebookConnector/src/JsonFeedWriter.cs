@@ -123,7 +123,7 @@ namespace FacebookConnector
     {
       try
       {
-        HttpResponse response = CurrentContext2.y();
+        HttpResponse response = CurrentWebRequest.GetResponse();
 
         if (response != null)
         {
@@ -135,7 +135,7 @@ namespace FacebookConnector
 
         ByteStream stream = context.aqn;
 
-        bytes = BytesUtil.E(buffer.ToString());
+        bytes = BytesUtil.Utf8Bytes(buffer.ToString());
 
         if (stream != null)
         {
@@ -148,7 +148,7 @@ namespace FacebookConnector
       catch (System.Exception ex)
       {
         throw new DateException("mirorel:ds_response", "Unable to write an ATOM feed to the response stream." + 
-                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+                                  "The write failed because of the following error." + ErrorUtil.MessageOf(ex));
       }
     }
   }

@@ -33,7 +33,7 @@ namespace FacebookConnector
                     skip = index <= -1;
                     if (!skip)
                     {
-                        serviceUrl = StringOps.O(serviceUrl, 0, index) + "api.rsc/";
+                        serviceUrl = StringOps.Substring(serviceUrl, 0, index) + "api.rsc/";
                     }
                 }
                 appName = row.N("odata:appname");
@@ -483,7 +483,7 @@ namespace FacebookConnector
                 {
                     context.p("").Bz("Content-Disposition", "attachment; filename=" + fileName);
                 }
-                content = BytesUtil.E(this.builder.ToString());
+                content = BytesUtil.Utf8Bytes(this.builder.ToString());
                 skip = context.aqn == null;
                 if (!skip)
                 {
@@ -494,7 +494,7 @@ namespace FacebookConnector
             }
             catch (System.Exception ex)
             {
-                throw new DateException("mirorel:console_repsonse", "Unable to write ect to the response.The write failed because of the following error." + ErrorUtil.t(ex));
+                throw new DateException("mirorel:console_repsonse", "Unable to write ect to the response.The write failed because of the following error." + ErrorUtil.MessageOf(ex));
             }
         }
         private string MapTypeName(string dataType)

@@ -46,8 +46,8 @@ namespace FacebookConnector
         started = true;
       }
 
-      Output.Fg("<mirorel:ecode>" + PathUtil.E(error.L()) + "</mirorel:ecode>");
-      Output.Fg("<mirorel:emessage>" + PathUtil.E(message) + "</mirorel:emessage>");
+      Output.Fg("<mirorel:ecode>" + PathUtil.EscapeXml(error.L()) + "</mirorel:ecode>");
+      Output.Fg("<mirorel:emessage>" + PathUtil.EscapeXml(message) + "</mirorel:emessage>");
 
       FlushResponse (context);
     }
@@ -83,12 +83,12 @@ namespace FacebookConnector
 
           if (pos != -1)
           {
-            prefix = StringOps.O (key, 0, pos);
+            prefix = StringOps.Substring (key, 0, pos);
 
-            key = StringOps.s (key, pos + 1);
+            key = StringOps.Substring (key, pos + 1);
           }
 
-          if (StringOps.V (key, "title"))
+          if (StringOps.EqualsIgnoreCase (key, "title"))
           {
             found = true;
             break;
@@ -123,11 +123,11 @@ namespace FacebookConnector
     protected internal virtual void WriteCollection (string name)
     { 
       Output.Fg(Indent2 + "<collection href=\"");
-      Output.Fg(PathUtil.E(name));
+      Output.Fg(PathUtil.EscapeXml(name));
       Output.Fg("\">\r\n");
 
       Output.Fg(Indent3 + "<atom:title>");
-      Output.Fg(PathUtil.E(name));
+      Output.Fg(PathUtil.EscapeXml(name));
       Output.Fg("</atom:title>\r\n");
 
       Output.Fg(Indent2 + "</collection>\r\n");
@@ -158,7 +158,7 @@ namespace FacebookConnector
 
         ByteStream stream = ResponseStream;
 
-        bytes = BytesUtil.E(Output.ToString());
+        bytes = BytesUtil.Utf8Bytes(Output.ToString());
 
         if (stream == null && context.aqn != null)
           stream = context.aqn;
@@ -174,7 +174,7 @@ namespace FacebookConnector
       catch (System.Exception ex)
       {
         throw new DateException("mirorel:atom_repsonse", "Unable to write an ATOM feed to the response stream." + 
-                                  "The write failed because of the following error." + ErrorUtil.t(ex));
+                                  "The write failed because of the following error." + ErrorUtil.MessageOf(ex));
       }
     }
 
@@ -200,7 +200,7 @@ namespace FacebookConnector
        int pos = link.IndexOf (".rsc");
 
        if (pos > -1)
-        link = StringOps.O (link, 0, pos + 4) + "/";
+        link = StringOps.Substring (link, 0, pos + 4) + "/";
      }
 
      WriteServiceHeader (title, link);

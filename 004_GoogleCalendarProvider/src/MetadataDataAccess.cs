@@ -190,7 +190,7 @@ namespace GoogleCalendarProvider
             }
             else
             {
-                throw new KeywordException("", MessageFormatter2.D("The table [{0}] does not exist.", new object[] { table }));
+                throw new KeywordException("", MessageFormatter.Format("The table [{0}] does not exist.", new object[] { table }));
             }
 
             return columns.ToArray();
@@ -205,7 +205,7 @@ namespace GoogleCalendarProvider
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
             if (parser.GetSelect() == null)
             {
-                throw MetadataErrors.Create(400, MessageFormatter2.D("Only SELECT queries can be executed on metadata tables.", new object[0]));
+                throw MetadataErrors.Create(400, MessageFormatter.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
             }
 
             EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
@@ -231,7 +231,7 @@ namespace GoogleCalendarProvider
 
             // In this execution mode only the result shape is needed. An empty row set is returned
             // and no metadata is fetched.
-            if (ExecutionModes.v(mode))
+            if (ExecutionModes.IsSchemaOnly(mode))
             {
                 return new ResultSetWriter(new SimpleList<HttpHeaderSet>(), select, connection, null);
             }
@@ -402,7 +402,7 @@ namespace GoogleCalendarProvider
                         // The RTK and OAuth client credentials are skipped, so their Value column
                         // is left as the descriptor table supplies it and the connection's actual
                         // value is never copied in.
-                        if (StringHelper2.f(name, "RTK") || StringHelper2.f(name, "OAuthClientId") || StringHelper2.f(name, "OAuthClientSecret"))
+                        if (StringHelper2.EqualsIgnoreCase(name, "RTK") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientSecret"))
                         {
                             continue;
                         }
@@ -510,7 +510,7 @@ namespace GoogleCalendarProvider
             {
                 foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
                 {
-                    HttpHeaderSet row = RowFactory.Y();
+                    HttpHeaderSet row = RowFactory.CreateRow();
                     row.st("CatalogName", catalog.GetCatalogName());
                     if (mappings != null)
                     {
@@ -548,7 +548,7 @@ namespace GoogleCalendarProvider
             {
                 foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
                 {
-                    HttpHeaderSet row = RowFactory.Y();
+                    HttpHeaderSet row = RowFactory.CreateRow();
                     row.st("CatalogName", schema.GetCatalogName());
                     row.st("SchemaName", schema.GetSchemaName());
                     rows.Add(row);
@@ -602,7 +602,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < tables.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = tables.S(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -672,7 +672,7 @@ namespace GoogleCalendarProvider
                         while (enumerator.MoveNext())
                         {
                             HttpHeaderSet result = enumerator.Current;
-                            HttpHeaderSet row = RowFactory.Y();
+                            HttpHeaderSet row = RowFactory.CreateRow();
                             // When no key column is found, the row's Id field is used.
                             row.st("Id", result.bb(ConnectionStringUtil.md(keyColumn) ? "Id" : keyColumn));
                             row.st("Batch", batch);
@@ -723,7 +723,7 @@ namespace GoogleCalendarProvider
                         int keyIndex = ConnectionStringUtil.md(keyColumn) ? -1 : metadata.FindColumnIndex(keyColumn, null);
                         while (resultSet.Next())
                         {
-                            HttpHeaderSet row = RowFactory.Y();
+                            HttpHeaderSet row = RowFactory.CreateRow();
                             if (keyIndex > -1)
                             {
                                 row.st("Id", (string) resultSet.GetValue(keyIndex, 16));
@@ -788,7 +788,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < indexes.g(); ++i)
             {
                 EvdeFen.Sql.IndexInfo index = indexes.c(i);
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", index.GetCatalogName());
                 row.st("SchemaName", index.GetSchemaName());
                 row.st("TableName", index.GetTableName());
@@ -825,7 +825,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < views.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = views.S(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -954,7 +954,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
             }
             else
@@ -975,7 +975,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
             }
 
@@ -1001,7 +1001,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < columns.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.ColumnInfo column = columns.GetColumnAt(i);
                 bool isPseudoColumn = ConnectionStringUtil.WF(column.GetExtraInfo("IsPseudoColumn"), false);
                 // With pseudoColumns on, only pseudo columns are returned. With it off, pseudo
@@ -1174,7 +1174,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
 
                 return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
@@ -1187,7 +1187,7 @@ namespace GoogleCalendarProvider
                 }
                 catch (Exception ex)
                 {
-                    connection.RC(ExceptionMessages.x(ex), 1);
+                    connection.RC(ExceptionMessages.MessageOf(ex), 1);
                 }
 
                 return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
@@ -1218,7 +1218,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < procedures.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpInfo info = procedures.B(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -1259,7 +1259,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < procedureParameters.g(); ++i)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpParameterInfo info = procedureParameters.a(i);
                 row.st("CatalogName", info.GetCatalogName());
                 row.st("SchemaName", info.GetSchemaName());
@@ -1314,7 +1314,7 @@ namespace GoogleCalendarProvider
             status.x(replicate);
             while (status.D())
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("ReplicateId", status.T());
                 row.st("Query", status.g());
                 row.st("Source", status.U());
@@ -1349,7 +1349,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Id", stat.Id);
             row.st("ConnectionId", stat.ConnectionId);
             row.st("Sql", stat.Sql);
@@ -2001,7 +2001,7 @@ namespace GoogleCalendarProvider
                     string extraInfoKey = tokenizer.NextToken().Value;
                     if (!tokenizer.EOF())
                     {
-                        throw new KeywordException("ParseReference", MessageFormatter2.D("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
+                        throw new KeywordException("ParseReference", MessageFormatter.Format("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
                     }
 
                     if (!(ConnectionStringUtil.md(columnName) || ConnectionStringUtil.md(extraInfoKey)))
@@ -2023,7 +2023,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", foreignKey.GetFkCatalogName());
                 row.st("SchemaName", foreignKey.GetFkSchemaName());
                 row.st("TableName", foreignKey.GetFkTableName());
@@ -2052,7 +2052,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             foreach (EvdeFen.Sql.ColumnInfo key in keys)
             {
-                HttpHeaderSet row = RowFactory.Y();
+                HttpHeaderSet row = RowFactory.CreateRow();
                 row.st("CatalogName", key.GetCatalogName());
                 row.st("SchemaName", key.GetSchemaName());
                 row.st("TableName", key.GetTableName());
@@ -2090,13 +2090,13 @@ namespace GoogleCalendarProvider
                     }
 
                     bool matched = false;
-                    if (StringHelper2.f(comparison, "LIKE"))
+                    if (StringHelper2.EqualsIgnoreCase(comparison, "LIKE"))
                     {
                         matched = LikeMatcher.IsMatch(cell, ConnectionStringUtil.mE(value));
                     }
                     else if (comparison.Equals("="))
                     {
-                        matched = StringHelper2.f(cell, value);
+                        matched = StringHelper2.EqualsIgnoreCase(cell, value);
                     }
 
                     if (matched)
@@ -2125,7 +2125,7 @@ namespace GoogleCalendarProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new KeywordException("", ExceptionMessages.x(ex), ex);
+                        throw new KeywordException("", ExceptionMessages.MessageOf(ex), ex);
                     }
                 }
             }
@@ -2147,7 +2147,7 @@ namespace GoogleCalendarProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new KeywordException("", ExceptionMessages.x(ex), ex);
+                        throw new KeywordException("", ExceptionMessages.MessageOf(ex), ex);
                     }
                 }
             }
@@ -2158,7 +2158,7 @@ namespace GoogleCalendarProvider
         private SimpleList<HttpHeaderSet> ListInformation()
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Product", ProviderSettings.GetProviderValue("Product"));
             row.st("Version", ProviderSettings.GetProviderValue("Version"));
             row.st("Datasource", ProviderSettings.GetProviderValue("Datasource"));
@@ -2416,7 +2416,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet CreateSqlInfoRow(string name, string value)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("NAME", name);
             row.st("VALUE", value);
             return row;
@@ -2424,7 +2424,7 @@ namespace GoogleCalendarProvider
 
         private static HttpHeaderSet CreateOptionRow(string name, string value)
         {
-            HttpHeaderSet row = RowFactory.Y();
+            HttpHeaderSet row = RowFactory.CreateRow();
             row.st("Name", name);
             row.st("Value", value);
             return row;
@@ -2545,7 +2545,7 @@ namespace GoogleCalendarProvider
                     EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName());
                     if (parameter == null)
                     {
-                        throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
+                        throw MetadataErrors.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expressions[i]).GetParameterName() }));
                     }
 
                     values[i] = parameter.GetValueAsString();
@@ -2586,7 +2586,7 @@ namespace GoogleCalendarProvider
                 while (enumerator.MoveNext())
                 {
                     EvdeFen.Sql.SqlColumn column = enumerator.Current;
-                    if (StringHelper2.f(columnName, column.GetAlias()) || StringHelper2.f(columnName, column.GetColumnName()))
+                    if (StringHelper2.EqualsIgnoreCase(columnName, column.GetAlias()) || StringHelper2.EqualsIgnoreCase(columnName, column.GetColumnName()))
                     {
                         name = column.GetColumnName();
                         alias = column.GetAlias();
@@ -2603,7 +2603,7 @@ namespace GoogleCalendarProvider
             }
 
             string value = EvaluateCriteria(statement, name, parameters, matchPattern);
-            if (value != null || StringHelper2.f(name, alias))
+            if (value != null || StringHelper2.EqualsIgnoreCase(name, alias))
             {
                 return value;
             }
@@ -2626,7 +2626,7 @@ namespace GoogleCalendarProvider
                 EvdeFen.Sql.QueryParameter parameter = QueryHelper.FindParameterByName(parameters, ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName());
                 if (parameter == null)
                 {
-                    throw MetadataErrors.Create(400, MessageFormatter2.D("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
+                    throw MetadataErrors.Create(400, MessageFormatter.Format("Parameter {0} was not found in the parameter collection.", new object[] { ((EvdeFen.Sql.SqlValueExpression) expression).GetParameterName() }));
                 }
 
                 return parameter.GetValueAsString();

@@ -882,7 +882,7 @@ namespace GoogleCalendarProvider
                     String url = b.bb("url");
                     if ((url != null) && !(url.ToLower().StartsWith("http://") || url.ToLower().StartsWith("https://")))
                     {
-                        throw ErrorFactory.F("HttpException", "The url must begin with http:// or https://", new object[0]);
+                        throw ErrorFactory.Create("HttpException", "The url must begin with http:// or https://", new object[0]);
                     }
                     return url;
                 }
@@ -1058,7 +1058,7 @@ namespace GoogleCalendarProvider
 				{
                 if (connection.E(i).Equals("Persistent-Auth"))
                 {
-                    postNegotiate_orig_val = StringHelper2.f(connection.k(i), "true");
+                    postNegotiate_orig_val = StringHelper2.EqualsIgnoreCase(connection.k(i), "true");
                 }
             }
             connection.G();
@@ -1097,9 +1097,9 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.M(str)) != null))
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.ForPath(str)) != null))
                 {
-                    log.F(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
+                    log.WriteFormat(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
                             new String[] { str2, GoogleCalendarProvider.ConnectionStringUtil.Qx(bArr), GoogleCalendarProvider.ConnectionStringUtil.mh(z) });
                 }
             }
@@ -1112,7 +1112,7 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.M(str)) != null && arrayList != null)
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.ForPath(str)) != null && arrayList != null)
                 {
                     TextBuffer stringBuffer = new TextBuffer();
                     if (z)
@@ -1135,7 +1135,7 @@ namespace GoogleCalendarProvider
                         }
                         stringBuffer.Eh(GoogleCalendarProvider.ConnectionStringUtil.IE("{0}: [{1}]\r\n", new String[]{ i.ToString(), GoogleCalendarProvider.ConnectionStringUtil.Qx(arrayList.yO(i))}));
                     }
-                    log.g(5, stringBuffer.ToString());
+                    log.WriteLine(5, stringBuffer.ToString());
                 }
             }
             catch (Exception unused)
@@ -1179,7 +1179,7 @@ namespace GoogleCalendarProvider
                 String[] entries;
                 if (fingerprints.IndexOf(";") > -1)
                 {
-                    entries = StringHelper2.w(fingerprints, ";");
+                    entries = StringHelper2.Split(fingerprints, ";");
                 }
                 else
                 {
@@ -1191,7 +1191,7 @@ namespace GoogleCalendarProvider
                     {
                         validator.P();
                         validator.v(serverCerts.yO(i));
-                        if (StringHelper2.f(entry, validator.F()) || StringHelper2.f(entry, validator.E()))
+                        if (StringHelper2.EqualsIgnoreCase(entry, validator.F()) || StringHelper2.EqualsIgnoreCase(entry, validator.E()))
                         {
                             LogCertificateResult(logFile, sslCert, serverCert, true);
                             return true;

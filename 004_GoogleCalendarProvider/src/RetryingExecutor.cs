@@ -2,7 +2,6 @@ using System;
 using System.Threading;
 using ConnectionHandle = GoogleCalendarProvider.NativeConnection2;
 using DataRecord = GoogleCalendarProvider.HttpHeaderSet;
-using MessageFormatter = GoogleCalendarProvider.MessageFormatter2;
 using Reconnector = GoogleCalendarProvider.RetryingDataAccess;
 using StringUtil = GoogleCalendarProvider.ConnectionStringUtil;
 
@@ -204,7 +203,7 @@ namespace GoogleCalendarProvider
 					this.attemptCount,
 					StringUtil.On(exception)
 				};
-				logger.RC(MessageFormatter.H(format, args), 2);
+				logger.RC(MessageFormatter.Format(format, args), 2);
 			}
 		}
 

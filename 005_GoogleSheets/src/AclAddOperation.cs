@@ -40,14 +40,14 @@ namespace GoogleSheets
 			role = l.HY("role");
 			sendemails = Util.Ys(l.HY("sendemails"), true);
 			if( (Util.fY(id))  ||  (Util.fY(scope)) )
-				throw ApiErrorFactory.j("DocsACLAddException", "The Id and scope must be specified.");
+				throw ApiErrorFactory.Create("DocsACLAddException", "The Id and scope must be specified.");
 			
 			// Null role or type becomes an empty string before lowercasing, so ToLower never sees
 			// null; the defaults listed in the description are not applied here.
 			scopetype = BuildAclEntryXml(Util.YI(role, "").ToLower(), scope, Util.YI(type, "").ToLower());
 			// The id is cut at its last slash; for an input with no slash, LastIndexOf returns -1
-			// and the result depends on how StringHelper.L handles that.
-			string parentid = StringHelper.L(id, id.LastIndexOf("/"));
+			// and the result depends on how StringHelper.SubstringFrom handles that.
+			string parentid = StringHelper.SubstringFrom(id, id.LastIndexOf("/"));
 			uri = uri + parentid + "/acl";
 			// The query string is appended last, after "/acl", so the feed path stays intact.
 			if(!sendemails)

@@ -26,11 +26,11 @@ namespace GoogleSheets
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
 			if(Util.fY(aclid))
-				throw ApiErrorFactory.j("DocsACLDeleteException", "The ACL Id must be specified.");
+				throw ApiErrorFactory.Create("DocsACLDeleteException", "The ACL Id must be specified.");
 				
 			// The title is the text after the last slash of the aclid, used only for the status
 			// message.
-			titleValue = Util.fi(StringHelper.L(aclid, aclid.LastIndexOf("/") + 1));
+			titleValue = Util.fi(StringHelper.SubstringFrom(aclid, aclid.LastIndexOf("/") + 1));
 			
 			// there should be no need to urlencode the aclid
 			uri = aclid;

@@ -34,13 +34,13 @@ string id = context.HY("id");
 string name = context.HY("name");
 
 if( !Util.fY(feedLink) ) feedUrl = feedLink;
-else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.L(id, id.LastIndexOf("/") + 1) + "/private/full";
+else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
 else if( !Util.fY(name)){
 	feedUrl = FindContentSource(context, authToken);
 	if (Util.fY(feedUrl)) 
-		throw ApiErrorFactory.j("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
+		throw ApiErrorFactory.Create("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
-else throw ApiErrorFactory.j("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
+else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
 
 string rowCount = context.HY("numRows");
 string columnCount = context.HY("numColumns");

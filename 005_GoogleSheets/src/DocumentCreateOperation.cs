@@ -42,7 +42,7 @@ namespace GoogleSheets
 			{
 				// For a full URL only the part after the last slash is kept; a bare id such as
 				// "folder:abc" is used as is.
-				folderid = folderid.Contains("/")  ?  StringHelper.L(folderid, folderid.LastIndexOf("/"))  :  folderid;
+				folderid = folderid.Contains("/")  ?  StringHelper.SubstringFrom(folderid, folderid.LastIndexOf("/"))  :  folderid;
 				uri = uri + "/" + folderid + "/contents";
 			}
 			else if(!Util.fY(foldername))
@@ -56,7 +56,7 @@ namespace GoogleSheets
 			name = l.HY("name");
 			type = l.HY("type");
 			if( (Util.fY(name))  ||  (Util.fY(type)) )
-				throw ApiErrorFactory.j("DocsCreateException", "The name and the type of document must be specified.");
+				throw ApiErrorFactory.Create("DocsCreateException", "The name and the type of document must be specified.");
 			
 			// The type is lowercased into the kind term, so "Spreadsheet" gives
 			// ".../docs/2007#spreadsheet".

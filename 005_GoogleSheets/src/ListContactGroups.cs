@@ -29,15 +29,15 @@ namespace GoogleSheets
       // service default in place.
       if(!Util.fY(maxResults))
       {
-        // The input is passed through BoolParser.W and the result is turned back into text before
+        // The input is passed through BoolParser.ToInt and the result is turned back into text before
         // it is sent.
-        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+        queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
       if(!Util.fY(startIndex))
       {
-        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+        queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
@@ -52,7 +52,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactGroupListException","The date [{0}] cannot be parsed.",startModifiedDate);
+          throw ApiErrorFactory.Create("ContactGroupListException","The date [{0}] cannot be parsed.",startModifiedDate);
         }
         // The start date bounds the feed from below as updated-min; the end date below bounds it
         // from above as updated-max.
@@ -69,7 +69,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactGroupListException","The date [{0}] cannot be parsed.",endModifiedDate);
+          throw ApiErrorFactory.Create("ContactGroupListException","The date [{0}] cannot be parsed.",endModifiedDate);
         }
         queryParams.p("updated-max",formattedDate);
       }
@@ -77,8 +77,8 @@ namespace GoogleSheets
       string showDeleted=context.HY("showdeleted");
       if(!Util.fY(showDeleted))
       {
-        // The value is normalized through BoolParser.g before it goes into the query.
-        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+        // The value is normalized through BoolParser.IsTrue before it goes into the query.
+        queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
       // append the query params to the feed url
@@ -87,7 +87,7 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,feedUrl,"3.0");
 
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactGroupListException","No results were returned.");
+        throw ApiErrorFactory.Create("ContactGroupListException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);

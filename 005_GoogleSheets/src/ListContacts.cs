@@ -37,16 +37,16 @@ namespace GoogleSheets
       ObjectMap queryParams=new ObjectMap();
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
-      // BoolParser.W and are sent as text.
+      // BoolParser.ToInt and are sent as text.
       if(!Util.fY(maxResults))
       {
-        queryParams.p("max-results",(""+BoolParser.W(maxResults)));
+        queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
       if(!Util.fY(startIndex))
       {
-        queryParams.p("start-index",(""+BoolParser.W(startIndex)));
+        queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
@@ -61,7 +61,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
+          throw ApiErrorFactory.Create("ContactListException","The date [{0}] cannot be parsed.",startModifiedDate);
         }
         // The start date is sent as updated-min and the end date below as updated-max.
         queryParams.p("updated-min",formattedDate);
@@ -77,7 +77,7 @@ namespace GoogleSheets
         }
         catch(Exception)
         {
-          throw ApiErrorFactory.j("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
+          throw ApiErrorFactory.Create("ContactListException","The date [{0}] cannot be parsed.",endModifiedDate);
         }
         queryParams.p("updated-max",formattedDate);
       }
@@ -92,7 +92,7 @@ namespace GoogleSheets
       string showDeleted=context.HY("showdeleted");
       if(!Util.fY(showDeleted))
       {
-        queryParams.p("showdeleted",(""+BoolParser.g(showDeleted)));
+        queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
       string query=context.HY("query");
@@ -110,7 +110,7 @@ namespace GoogleSheets
 
       // An empty response is raised as an error instead of parsing an empty feed.
       if(Util.fY(response))
-        throw ApiErrorFactory.j("ContactListException","No results were returned.");
+        throw ApiErrorFactory.Create("ContactListException","No results were returned.");
 
       Reader=new FeedCacheSettings();
       Reader.oc(true);

@@ -45,7 +45,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("QueryException", "The query string must be specified while visapilink is specified.");
+                    throw ApiErrorFactory.Create("QueryException", "The query string must be specified while visapilink is specified.");
                 }
             }
         }
@@ -105,11 +105,11 @@ namespace GoogleSheets
                     // get the list feed url
                     url = base.GetAuthToken(context, token);
                     if (Util.fY(url))
-                        throw ApiErrorFactory.j("QueryException", "The specified spreadsheet or worksheet cannot be found.");
+                        throw ApiErrorFactory.Create("QueryException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
                 {
-                    throw ApiErrorFactory.j("QueryException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.");
+                    throw ApiErrorFactory.Create("QueryException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.");
                 }
             }
 
@@ -219,7 +219,7 @@ namespace GoogleSheets
                     string status = GetJsonValue("/json/", "status");
 
                     // Throw error if there is any
-                    if (StringHelper.K(status, "error"))
+                    if (StringHelper.EqualsIgnoreCase(status, "error"))
                     {
                         string message = GetJsonValue("/json/errors/[1]/", "message");
                         string detailedMessage = GetJsonValue("/json/errors/[1]/", "detailed_message");
@@ -333,7 +333,7 @@ namespace GoogleSheets
                     {
                         // Quote the key that follows the opening brackets
                         builder.bH(StringHelper.Substring(part, 0, i)).bH("\"").bH(StringHelper.Substring(part, i, colon)).bH("\"").bH(":");
-                        AppendQuotedKey(builder, StringHelper.L(part, colon + 1));
+                        AppendQuotedKey(builder, StringHelper.SubstringFrom(part, colon + 1));
                         break;
                     }
                 }

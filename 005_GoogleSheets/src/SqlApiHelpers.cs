@@ -112,7 +112,7 @@ namespace GoogleSheets
 					// Types whose TypeCode is not listed, such as Char or Empty, throw instead of
 					// falling back to a default.
 					default:
-						throw new SystemException(MessageFormatter.g("Invalid data type", new object[0]));
+						throw new SystemException(MessageFormatter.Format("Invalid data type", new object[0]));
 				}
 			}
 			return dbType;
@@ -495,7 +495,7 @@ namespace GoogleSheets
 					flag = text.StartsWith("intconfig");
 					if (flag)
 					{
-						string propertyName = StringHelper.L(text, "IntConfig".Length);
+						string propertyName = StringHelper.SubstringFrom(text, "IntConfig".Length);
 						string connectionProperty2 = connection.GetConnectionProperty(text);
 						flag = (!Util.fY(propertyName) && !Util.fY(connectionProperty2));
 						if (flag)
@@ -595,7 +595,7 @@ namespace GoogleSheets
 					flag = (text.IndexOf('=') < text.Length - 1);
 					if (flag)
 					{
-						propertyValue = StringHelper.L(text, text.IndexOf('=') + 1);
+						propertyValue = StringHelper.SubstringFrom(text, text.IndexOf('=') + 1);
 					}
 					SqlApiHelpers.SetCookie(request, propertyName, propertyValue, i);
 				}
@@ -765,7 +765,7 @@ namespace GoogleSheets
 									string format = "Unable to bind the parameter: {0}.";
 									object[] array = new object[1];
 									array[0] = current.GetParameterName();
-									throw new ApiException(source, MessageFormatter.g(format, array));
+									throw new ApiException(source, MessageFormatter.Format(format, array));
 								}
 								current.UpdateValue(new SqlValue(queryParameter.GetDataType(), queryParameter.GetOriginalValue(), valueFormat));
 								num++;
@@ -786,7 +786,7 @@ namespace GoogleSheets
 								string format = "Unable to bind the parameter: {0}.";
 								object[] array = new object[1];
 								array[0] = current.GetParameterName();
-								throw new ApiException(source, MessageFormatter.g(format, array));
+								throw new ApiException(source, MessageFormatter.Format(format, array));
 							}
 							current.UpdateValue(new SqlValue(queryParameter.GetDataType(), queryParameter.GetOriginalValue(), valueFormat));
 						}
@@ -815,15 +815,15 @@ namespace GoogleSheets
 		public static void LogPageResult(ConnectionHandle connection, string nextPage, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.A("Page successful: {0} results ({1} ms).", new object[]
+			builder.bH(StringFormatter.Format("Page successful: {0} results ({1} ms).", new object[]
 			{
 				resultCount,
-				ArrayHelpers.t() - startTime
+				ArrayHelpers.CurrentMillis() - startTime
 			}));
 			bool flag = nextPage != null;
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("NextPage: [{0}].", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("NextPage: [{0}].", new object[]
 				{
 					nextPage
 				}));
@@ -833,14 +833,14 @@ namespace GoogleSheets
 		public static void LogQueryExecution(ConnectionHandle connection, SqlParser parser, int mode, long resultCount, long startTime)
 		{
 			TextBuilder builder = new TextBuilder();
-			builder.bH(StringFormatter.A("Executed query: [{0}].", new object[]
+			builder.bH(StringFormatter.Format("Executed query: [{0}].", new object[]
 			{
 				parser.GetOriginal()
 			}));
 			bool flag = ExecutionModes.A(mode);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("Mode: [Schema Only].", new object[0]));
+				builder.bH(" ").bH(StringFormatter.Format("Mode: [Schema Only].", new object[0]));
 			}
 			// The result count is shown only for SELECT statements with a count of zero or more.
 			// Otherwise only the elapsed time is logged.
@@ -848,17 +848,17 @@ namespace GoogleSheets
 			flag = (flag2 && resultCount >= 0L);
 			if (flag)
 			{
-				builder.bH(" ").bH(StringFormatter.A("Success: {0} results ({1} ms).", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("Success: {0} results ({1} ms).", new object[]
 				{
 					resultCount,
-					ArrayHelpers.t() - startTime
+					ArrayHelpers.CurrentMillis() - startTime
 				}));
 			}
 			else
 			{
-				builder.bH(" ").bH(StringFormatter.A("Success: ({0} ms).", new object[]
+				builder.bH(" ").bH(StringFormatter.Format("Success: ({0} ms).", new object[]
 				{
-					ArrayHelpers.t() - startTime
+					ArrayHelpers.CurrentMillis() - startTime
 				}));
 			}
 			connection.xa(builder.ToString(), 1);
@@ -1008,7 +1008,7 @@ namespace GoogleSheets
 				string format = "The value {0} is not a valid integer.";
 				object[] array = new object[1];
 				array[0] = value;
-				throw new ApiException(source, MessageFormatter.g(format, array), ex);
+				throw new ApiException(source, MessageFormatter.Format(format, array), ex);
 			}
 			return result;
 		}
@@ -1220,7 +1220,7 @@ namespace GoogleSheets
 				string format = "A table could not be found that matches {0}.";
 				object[] array2 = new object[1];
 				array2[0] = table;
-				throw MessageFormatter.I(source, format, array2);
+				throw MessageFormatter.CreateError(source, format, array2);
 			}
 			return array;
 		}
@@ -1300,7 +1300,7 @@ namespace GoogleSheets
 				string format = "A table could not be found that matches {0}.";
 				object[] array = new object[1];
 				array[0] = table;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			flag = (tables.s(table) && views.s(table));
 			if (flag)
@@ -1309,7 +1309,7 @@ namespace GoogleSheets
 				string format = "Only one table was requested, yet information for multiple tables was returned when searching for {0}";
 				object[] array = new object[1];
 				array[0] = table;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			flag = tables.s(table);
 			TableInfo result;
@@ -1345,7 +1345,7 @@ namespace GoogleSheets
 				array[0] = columnName;
 				array[1] = columns.n(0);
 				array[2] = ex;
-				throw MessageFormatter.I(source, format, array);
+				throw MessageFormatter.CreateError(source, format, array);
 			}
 			result = columnInfo;
 			return result;
@@ -2368,7 +2368,7 @@ namespace GoogleSheets
 				flag = (logger != null);
 				if (flag)
 				{
-					logger.Log(2, "", StringFormatter.A("Warning: {0}", new object[]
+					logger.Log(2, "", StringFormatter.Format("Warning: {0}", new object[]
 					{
 						Util.ar(ex)
 					}));

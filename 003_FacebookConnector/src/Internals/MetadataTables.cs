@@ -293,29 +293,30 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>The errors of the metadata tables: H gives the provider error of an HTTP-like status.</summary>
-	internal static class ErrorFactory2
+	/// <summary>The errors of the metadata tables: Create gives the provider error of an HTTP-like status.</summary>
+	internal static class MetadataErrorFactory
 	{
-		public static FilterException H(int status, string message)
+		public static FilterException Create(int status, string message)
 		{
 			return new FilterException(status.ToString(System.Globalization.CultureInfo.InvariantCulture), message);
 		}
 	}
 
 	/// <summary>
-	/// The criteria of a metadata query: u gives the right sides of every criterion on a column,
-	/// G the first (LIKE only when a pattern is asked), V the parameter a placeholder names.
+	/// The criteria of a metadata query: RightSides gives the right sides of every criterion on a
+	/// column, FirstRightSide the first (LIKE only when a pattern is asked), FindParameter the
+	/// parameter a placeholder names.
 	/// </summary>
 	internal static class CriteriaResolver
 	{
-		public static SqlExpression[] u(SqlConditionNode condition, string columnName)
+		public static SqlExpression[] RightSides(SqlConditionNode condition, string columnName)
 		{
 			List<SqlExpression> values = new List<SqlExpression>();
 			Walk(condition, columnName, false, values, false);
 			return condition == null ? null : values.ToArray();
 		}
 
-		public static SqlExpression G(SqlConditionNode condition, string columnName, bool likeOnly)
+		public static SqlExpression FirstRightSide(SqlConditionNode condition, string columnName, bool likeOnly)
 		{
 			List<SqlExpression> values = new List<SqlExpression>();
 			Walk(condition, columnName, likeOnly, values, true);
@@ -353,7 +354,7 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The parameter of a name; a leading '@' on either side is ignored.</summary>
-		public static QueryParameter V(QueryParameterCollection parameters, string name)
+		public static QueryParameter FindParameter(QueryParameterCollection parameters, string name)
 		{
 			if (parameters == null || name == null)
 			{
@@ -378,9 +379,9 @@ namespace FacebookConnector
 	internal sealed class RowSourceOptions
 	{
 		private readonly NameValueTable map;
-		private readonly ObjectList2 values;
+		private readonly ObjectList values;
 
-		public RowSourceOptions(bool ignoreCase, NameValueTable map, ObjectList2 values, ObjectList2 extra)
+		public RowSourceOptions(bool ignoreCase, NameValueTable map, ObjectList values, ObjectList extra)
 		{
 			this.map = map;
 			this.values = values;

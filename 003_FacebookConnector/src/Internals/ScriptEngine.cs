@@ -80,39 +80,39 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>Milliseconds now (y); B copies part of an array into another.</summary>
+	/// <summary>Milliseconds now (CurrentMillis); Copy copies part of an array into another.</summary>
 	internal static class Clock
 	{
-		public static void B(Array source, int sourceIndex, Array target, int targetIndex, int length)
+		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length)
 		{
 			Array.Copy(source, sourceIndex, target, targetIndex, length);
 		}
 
-		public static long y()
+		public static long CurrentMillis()
 		{
 			return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;
 		}
 	}
 
-	/// <summary>A new row (q).</summary>
+	/// <summary>A new row (CreateRow).</summary>
 	internal static class RowFactory
 	{
-		public static ResultRow q()
+		public static ResultRow CreateRow()
 		{
 			return new IResultRowSource();
 		}
 	}
 
-	/// <summary>The words of a statement (l).</summary>
+	/// <summary>The words of a statement (Words).</summary>
 	internal static class SqlHelper
 	{
-		/// <summary>Whether an expression is a parameter placeholder (k).</summary>
-		public static bool k(SqlExpression expression)
+		/// <summary>Whether an expression is a parameter placeholder (IsParameter).</summary>
+		public static bool IsParameter(SqlExpression expression)
 		{
 			return expression is SqlValueExpression && ((SqlValueExpression)expression).IsParameter();
 		}
 
-		public static string[] l(SqlTokenizer tokenizer)
+		public static string[] Words(SqlTokenizer tokenizer)
 		{
 			List<string> words = new List<string>();
 			foreach (string word in Regex.Split(tokenizer.GetText() ?? "", "\\s+"))
@@ -333,7 +333,7 @@ namespace FacebookConnector
 				case "sys_tables.rsd":
 					foreach (string file in TableFiles(session))
 					{
-						IParameterBag row = RowFactory.q();
+						IParameterBag row = RowFactory.CreateRow();
 						string name = System.IO.Path.GetFileNameWithoutExtension(file);
 						if (Matches(context.wn("TableName"), name))
 						{
@@ -435,7 +435,7 @@ namespace FacebookConnector
 			{
 				Dictionary<string, string> a = Attributes(m.Groups[1].Value);
 				string value;
-				IParameterBag row = RowFactory.q();
+				IParameterBag row = RowFactory.CreateRow();
 				row.hQ("TableName", table);
 				row.hQ("ColumnName", a.TryGetValue("name", out value) ? value : null);
 				row.hQ("DataTypeName", a.TryGetValue("xs:type", out value) ? value : "string");
@@ -589,7 +589,7 @@ namespace FacebookConnector
 		/// <summary>A context for a request: its inputs and the connection, query and parameters the operations read.</summary>
 		public IRequestContext G(QueryRequest request, RowCollectingOptions options)
 		{
-			IParameterBag input = RowFactory.q();
+			IParameterBag input = RowFactory.CreateRow();
 			Dictionary<string, object> objects = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
 			objects["connection"] = Connection;
 			objects["language.service"] = new ServiceProvider(Connection);

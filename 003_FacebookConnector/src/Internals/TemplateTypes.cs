@@ -322,12 +322,12 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The web request being served (y gives its response). The providers run in a client program,
+	/// The web request being served (GetResponse gives its response). The providers run in a client program,
 	/// not in a web server, so there is none.
 	/// </summary>
-	internal static class CurrentContext2
+	internal static class CurrentWebRequest
 	{
-		public static HttpResponse y()
+		public static HttpResponse GetResponse()
 		{
 			return null;
 		}
@@ -344,74 +344,74 @@ namespace FacebookConnector
 		void WriteError(ExecutionContext context, DateException error);
 	}
 
-	/// <summary>Text helpers of the writers: E escapes for XML, G tells null or empty, i reads a flag of a scope, o gives the time now.</summary>
+	/// <summary>Text helpers of the writers: EscapeXml escapes for XML, IsNullOrEmpty tells null or empty, IsFlagSet reads a flag of a scope, UtcNow gives the time now.</summary>
 	internal static class PathUtil
 	{
-		public static string E(string value)
+		public static string EscapeXml(string value)
 		{
 			return value == null ? "" : System.Security.SecurityElement.Escape(value);
 		}
 
-		public static bool G(string value)
+		public static bool IsNullOrEmpty(string value)
 		{
 			return string.IsNullOrEmpty(value);
 		}
 
-		public static bool i(string name, ScriptScope scope)
+		public static bool IsFlagSet(string name, ScriptScope scope)
 		{
 			return scope != null && Strings.xj(scope.Settings.t(name) as string, false);
 		}
 
-		public static string o()
+		public static string UtcNow()
 		{
 			return DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
 		}
 	}
 
-	/// <summary>String helpers: O is Substring(start, end), s Substring(start), V equality without case.</summary>
+	/// <summary>String helpers: Substring(start, end), Substring(start), EqualsIgnoreCase is equality without case.</summary>
 	internal static class StringOps
 	{
-		public static string O(string value, int start, int end)
+		public static string Substring(string value, int start, int end)
 		{
 			return value.Substring(start, end - start);
 		}
 
-		public static string s(string value, int start)
+		public static string Substring(string value, int start)
 		{
 			return value.Substring(start);
 		}
 
-		public static bool V(string a, string b)
+		public static bool EqualsIgnoreCase(string a, string b)
 		{
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 
-		/// <summary>A text split at each separator (h).</summary>
-		public static string[] h(string value, string separator)
+		/// <summary>A text split at each separator (Split).</summary>
+		public static string[] Split(string value, string separator)
 		{
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
 		}
 
-		/// <summary>The character at a place of a text builder, as a string (D).</summary>
-		public static string D(StringAppender text, int index)
+		/// <summary>The character at a place of a text builder, as a string (CharAt).</summary>
+		public static string CharAt(StringAppender text, int index)
 		{
 			return text.CharAt(index).ToString();
 		}
 	}
 
-	/// <summary>The message of an error (t).</summary>
+	/// <summary>The message of an error (MessageOf).</summary>
 	internal static class ErrorUtil
 	{
-		public static string t(Exception e)
+		public static string MessageOf(Exception e)
 		{
 			return e == null ? "" : e.Message;
 		}
 	}
 
-	/// <summary>The UTF-8 bytes of a text (E).</summary>
+	/// <summary>The UTF-8 bytes of a text (Utf8Bytes).</summary>
 	internal static class BytesUtil
 	{
-		public static byte[] E(string value)
+		public static byte[] Utf8Bytes(string value)
 		{
 			return Encoding.UTF8.GetBytes(value ?? "");
 		}

@@ -278,11 +278,9 @@ namespace GoogleSheets {
 
 	/// <summary>Java-style substring and comparison helpers.</summary>
 	internal static class StringHelper {
-		public static bool K(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		/// <summary>The text from begin up to (not including) end.</summary>
 		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
-		public static string L(string value, int begin) { return value.Substring(begin); }
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
 		public static string q(TextBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
 		public static string[] m(string value, string separator) { return Util.KY(value, separator); }
@@ -293,10 +291,9 @@ namespace GoogleSheets {
 
 	/// <summary>Makes the provider's error for a source and a message.</summary>
 	internal static class ApiErrorFactory {
-		public static ApiException j(string source, string message) { return new ApiException(source, message); }
+		public static ApiException Create(string source, string message) { return new ApiException(source, message); }
 		/// <summary>An error whose message is a format with its arguments.</summary>
-		public static ApiException j(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
-		public static ApiException Create(string source, string format, object[] args) { return j(source, format, args); }
+		public static ApiException Create(string source, string format, params object[] args) { return new ApiException(source, MessageFormatter.Format(format, args)); }
 	}
 
 	/// <summary>Takes the values of a delimited text, one row at a time (CsvParser, FixedWidthParser).</summary>
@@ -324,37 +321,37 @@ namespace GoogleSheets {
 		public string s() { return Message; }
 	}
 
-	/// <summary>Array copying (S, as Array.Copy, overlapping ranges included) and the clock in milliseconds (t).</summary>
+	/// <summary>Array copying (Copy, as Array.Copy, overlapping ranges included) and the clock in milliseconds (CurrentMillis).</summary>
 	internal static class ArrayHelpers {
-		public static void S(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
-		public static long t() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
+		public static void Copy(Array source, int sourceIndex, Array destination, int destinationIndex, int length) { Array.Copy(source, sourceIndex, destination, destinationIndex, length); }
+		public static long CurrentMillis() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 	}
 
-	/// <summary>Settings read as values: g a flag ("true", "yes", "1" or "on"), W a whole number (0 when there is none).</summary>
+	/// <summary>Settings read as values: IsTrue reads a flag ("true", "yes", "1" or "on"), ToInt a whole number (0 when there is none).</summary>
 	internal static class BoolParser {
-		public static bool g(string value) {
+		public static bool IsTrue(string value) {
 			if (string.IsNullOrEmpty(value)) return false;
 			string v = value.Trim();
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
-		public static int W(string value) { return Util.YD(value, 0); }
+		public static int ToInt(string value) { return Util.YD(value, 0); }
 		/// <summary>A whole number as long; throws when the text is none.</summary>
-		public static long R(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
+		public static long ToLong(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}
 
 	/// <summary>
-	/// The log file of a component (Logfile input): E gives the writer of a file; d writes a line
-	/// of a level from a format and its values, O a line of text.
+	/// The log file of a component (Logfile input): ForFile gives the writer of a file; WriteFormat
+	/// writes a line of a level from a format and its values, WriteLine a line of text.
 	/// </summary>
 	internal sealed class LogWriter {
 		private readonly string file;
 		private LogWriter(string file) { this.file = file; }
 
-		public static LogWriter E(string file) { return string.IsNullOrEmpty(file) ? null : new LogWriter(Environment.ExpandEnvironmentVariables(file)); }
+		public static LogWriter ForFile(string file) { return string.IsNullOrEmpty(file) ? null : new LogWriter(Environment.ExpandEnvironmentVariables(file)); }
 
-		public void d(int level, string format, params string[] values) { O(level, string.Format(CultureInfo.InvariantCulture, format, (object[])values)); }
+		public void WriteFormat(int level, string format, params string[] values) { WriteLine(level, string.Format(CultureInfo.InvariantCulture, format, (object[])values)); }
 
-		public void O(int level, string text) {
+		public void WriteLine(int level, string text) {
 			lock (typeof(LogWriter)) System.IO.File.AppendAllText(file, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + text + Environment.NewLine);
 		}
 	}

@@ -680,22 +680,22 @@ namespace GoogleCalendarProvider
 
 		public virtual string GetExtraInfo3(int index, string key)
 		{
-			throw MessageFormatter2.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string GetExtraInfo2(string name, string key)
 		{
-			throw MessageFormatter2.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string[] ListExtraInfoNames2(int index, string key)
 		{
-			throw MessageFormatter2.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		public virtual string[] ListExtraInfoNames3(string name)
 		{
-			throw MessageFormatter2.T("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
+			throw MessageFormatter.CreateError("ColumnCollection", "ExtraInfo is not implemented on ColumnCollection", new object[0]);
 		}
 
 		/// <summary>
@@ -762,7 +762,7 @@ namespace GoogleCalendarProvider
 
 		protected internal virtual void ThrowIndexOutOfRange(int index)
 		{
-			throw MessageFormatter2.T("Collection", "The {0} {1} out of range", new object[]
+			throw MessageFormatter.CreateError("Collection", "The {0} {1} out of range", new object[]
 			{
 				"index",
 				index
@@ -771,7 +771,7 @@ namespace GoogleCalendarProvider
 
 		protected internal virtual void ThrowKeyNotFound(string key)
 		{
-			throw MessageFormatter2.T("Collection", "The key [{0}] does not exist.", new object[]
+			throw MessageFormatter.CreateError("Collection", "The key [{0}] does not exist.", new object[]
 			{
 				key
 			});
@@ -846,7 +846,7 @@ namespace GoogleCalendarProvider
 			case 1:
 			{
 				string key3 = (refColumnName != null) ? this.GetFieldValue(t, refColumnName) : this.GetKeyName(t);
-				return key3 != null && StringHelper2.f(key3, matchVal);
+				return key3 != null && StringHelper2.EqualsIgnoreCase(key3, matchVal);
 			}
 			case 2:
 			{
@@ -871,7 +871,7 @@ namespace GoogleCalendarProvider
 			case 6:
 			{
 				string key6 = (refColumnName != null) ? this.GetFieldValue(t, refColumnName) : this.GetKeyName(t);
-				return key6 == null || !StringHelper2.f(key6, matchVal);
+				return key6 == null || !StringHelper2.EqualsIgnoreCase(key6, matchVal);
 			}
 			default:
 				return false;
@@ -1084,20 +1084,20 @@ namespace GoogleCalendarProvider
 		{
 			try
 			{
-				bool flag = !ConnectionStringUtil.md(refColumnName) && !StringHelper2.f(refColumnName, columnName);
+				bool flag = !ConnectionStringUtil.md(refColumnName) && !StringHelper2.EqualsIgnoreCase(refColumnName, columnName);
 				for (int i = 0; i < this.Count(); i++)
 				{
 					ColumnInfo columnInfo = this.GetAt(i);
-					if (ConnectionStringUtil.md(tableRefName) || StringHelper2.f(tableRefName, columnInfo.GetTableAlias()))
+					if (ConnectionStringUtil.md(tableRefName) || StringHelper2.EqualsIgnoreCase(tableRefName, columnInfo.GetTableAlias()))
 					{
 						if (flag)
 						{
-							if (StringHelper2.f(refColumnName, columnInfo.GetColumnAlias()))
+							if (StringHelper2.EqualsIgnoreCase(refColumnName, columnInfo.GetColumnAlias()))
 							{
 								return i;
 							}
 						}
-						else if (columnName != null && StringHelper2.f(columnName, columnInfo.GetColumnName()))
+						else if (columnName != null && StringHelper2.EqualsIgnoreCase(columnName, columnInfo.GetColumnName()))
 						{
 							return i;
 						}
@@ -1170,7 +1170,7 @@ namespace GoogleCalendarProvider
 			}
 			catch (Exception ex)
 			{
-				throw new KeywordException("ConnectionException", ExceptionMessages.x(ex), ex);
+				throw new KeywordException("ConnectionException", ExceptionMessages.MessageOf(ex), ex);
 			}
 			return new ColumnInfoCollection(list.p(typeof(ColumnInfo)));
 		}
@@ -1235,13 +1235,13 @@ namespace GoogleCalendarProvider
 		{
 			if (this.Count() > 0)
 			{
-				throw new KeywordException("SqlException", MessageFormatter2.D("Invalid column index [{0}] for table '{1}'.", new object[]
+				throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column index [{0}] for table '{1}'.", new object[]
 				{
 					index,
 					this.GetTableNameAt(0)
 				}));
 			}
-			throw new KeywordException("SqlException", MessageFormatter2.D("Invalid column index [{0}]", new object[]
+			throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column index [{0}]", new object[]
 			{
 				index
 			}));
@@ -1251,13 +1251,13 @@ namespace GoogleCalendarProvider
 		{
 			if (this.Count() > 0)
 			{
-				throw new KeywordException("SqlException", MessageFormatter2.D("Invalid column name '{0}' for table '{1}'.", new object[]
+				throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column name '{0}' for table '{1}'.", new object[]
 				{
 					key,
 					this.GetTableNameAt(0)
 				}));
 			}
-			throw new KeywordException("SqlException", MessageFormatter2.D("Invalid column name '{0}'.", new object[]
+			throw new KeywordException("SqlException", MessageFormatter.Format("Invalid column name '{0}'.", new object[]
 			{
 				key
 			}));

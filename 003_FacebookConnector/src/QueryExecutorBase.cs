@@ -216,7 +216,7 @@ namespace FacebookConnector
 
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                String[] tokens = SqlHelper.l(tokenizer);
+                String[] tokens = SqlHelper.Words(tokenizer);
 
                 if ( tokens.Length >= 3 ) {
 
@@ -447,7 +447,7 @@ namespace FacebookConnector
 
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                    String[] tokens = SqlHelper.l(tokenizer);
+                    String[] tokens = SqlHelper.Words(tokenizer);
 
                 if (tokens.Length >= 3) {
 
@@ -823,7 +823,7 @@ namespace FacebookConnector
             ResultSource metaInf = resultSet.O();
             if ( metaInf != null ) {
 
-                IParameterBag row = RowFactory.q();
+                IParameterBag row = RowFactory.CreateRow();
                 row.hQ("NextPageToken", metaInf.eg());
 
                 resultSet.N(row);
@@ -888,7 +888,7 @@ namespace FacebookConnector
             if (cmdType == 4) {
                 EvdeFen.Sql.SqlTokenizer tokenizer = new EvdeFen.Sql.SqlTokenizer(parser.GetOriginal());
 
-                String[] tokens = SqlHelper.l(tokenizer);
+                String[] tokens = SqlHelper.Words(tokenizer);
 
                 if (tokens.Length >= 3) {
 
