@@ -6,7 +6,7 @@ using System.Data.Common;
 
 namespace ODataProvider
 {
-    // The hash and RSA wrappers, moved out of SPOSDone.Wrappers.cs (whose other wrappers stay out).
+    // The hash and RSA wrappers, moved out of ComponentWrappers.cs (whose other wrappers stay out).
 
     /// <summary>
     /// Wraps a HashProcessor and passes its message and progress events on to the owner. Setters

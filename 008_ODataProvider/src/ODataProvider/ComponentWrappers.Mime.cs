@@ -6,7 +6,7 @@ using System.Data.Common;
 
 namespace ODataProvider
 {
-    // The MIME wrapper, moved out of SPOSDone.Wrappers.cs (whose other wrappers stay out).
+    // The MIME wrapper, moved out of ComponentWrappers.cs (whose other wrappers stay out).
 
     /// <summary>
     /// Wraps a MimeMessage. Failures surface as ConnectionRefusedException rather than
