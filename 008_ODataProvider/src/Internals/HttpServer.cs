@@ -167,8 +167,8 @@ namespace ODataProvider
 	}
 
 	/// <summary>
-	/// Stands in for the decrypter of the embedded (hidden) certificate, whose class stays out with
-	/// rsbwrap190_csharp4_x86.cs: the certificate is not decoded, so it refuses.
+	/// Stands in for the decrypter of the embedded (hidden) certificate, whose class stays out in
+	/// rsbwrap190_csharp4_x86.Crypto.cs: the certificate is not decoded, so it refuses.
 	/// </summary>
 	internal static class CryptoHelper2
 	{

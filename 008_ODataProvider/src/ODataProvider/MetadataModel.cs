@@ -2,8 +2,7 @@ namespace ODataProvider {
 using System;
 
 // The metadata model of the REST path (tables, columns, option groups, response envelopes) and
-// the OAuth parameter pair (TokenPair), moved out of rsbwrap190_csharp4_x86.cs, whose other
-// classes stay out of the build.
+// the OAuth parameter pair (TokenPair).
 
 internal class OptionGroup {
 	internal StringDictionary<string,string> Options=new StringDictionary<string,string>();

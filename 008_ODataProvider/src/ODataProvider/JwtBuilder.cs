@@ -1,7 +1,7 @@
 namespace ODataProvider {
 using System;
 
-// The JWT assertion builder of the OAuth flow, moved out of rsbwrap190_csharp4_x86.cs (whose other classes stay out).
+// The JWT assertion builder of the OAuth flow.
 
 internal class JwtBuilder {
 	private OAuthContext context;
