@@ -1,7 +1,7 @@
 namespace ODataProvider {
 
-    // The OAuth settings and messages, moved out of EvdeFen.BSS.BaseODataEntity.cs, whose OAuth
-    // callback listener (with its embedded certificate) stays out of the build.
+    // The OAuth settings and messages; the OAuth callback listener (with its embedded certificate)
+    // is in EvdeFen.BSS.BaseODataEntity.cs.
 
     internal class OAuthHelper {
         private OAuthHelper (){}
