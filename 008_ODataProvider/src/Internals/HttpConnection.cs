@@ -1155,12 +1155,12 @@ namespace ODataProvider
 
 namespace ODataProvider
 {
-	/// <summary>Path constants of the download operations: Uo.u the separator a server-relative path starts with.</summary>
-	internal static class LK
+	/// <summary>Path constants of the download operations: Separators.Slash the separator a server-relative path starts with.</summary>
+	internal static class PathConstants
 	{
-		internal static class Uo
+		internal static class Separators
 		{
-			internal const string u = "/";
+			internal const string Slash = "/";
 		}
 	}
 }

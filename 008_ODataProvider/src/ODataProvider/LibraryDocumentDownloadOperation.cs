@@ -44,7 +44,7 @@ namespace ODataProvider{
 
 		private string BuildServerRelativePath(string a, string b)
 		{
-			bool flag = !StringHelper.u(b, LK.Uo.u, true) && !StringHelper.u(b, "\\", true);
+			bool flag = !StringHelper.u(b, PathConstants.Separators.Slash, true) && !StringHelper.u(b, "\\", true);
 			string a2;
 			if (!flag)
 			{

@@ -58,7 +58,7 @@ namespace ODataProvider{
 		private string GetRelativePath(string a, string b)
 		{
 			string text = a;
-			bool flag = !StringHelper.u(a, LK.Uo.u, true) && !StringHelper.u(a, "\\", true);
+			bool flag = !StringHelper.u(a, PathConstants.Separators.Slash, true) && !StringHelper.u(a, "\\", true);
 			string result;
 			if (!flag)
 			{
