@@ -8,43 +8,22 @@ namespace ODataProvider
 	internal static class ByteUtils
 	{
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool Hv(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
-
-		/// <summary>Whether the text is null or empty.</summary>
-		public static bool sr(string text) { return string.IsNullOrEmpty(text); }
+		public static bool EqualsIgnoreCase(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>Whether the text is null or empty.</summary>
 		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
 
 		/// <summary>UTF-8 bytes as text.</summary>
-		public static string JY(byte[] bytes) { return bytes == null ? "" : Encoding.UTF8.GetString(bytes); }
-
-		/// <summary>UTF-8 bytes as text.</summary>
-		public static string ToText(byte[] bytes) { return JY(bytes); }
+		public static string ToText(byte[] bytes) { return bytes == null ? "" : Encoding.UTF8.GetString(bytes); }
 
 		/// <summary>The text as it is.</summary>
 		public static string ToText(string text) { return text ?? ""; }
 
 		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] JW(string text) { return text == null ? MimeContext.l : Encoding.UTF8.GetBytes(text); }
+		public static byte[] ToBytes(string text) { return text == null ? MimeContext.l : Encoding.UTF8.GetBytes(text); }
 
 		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] JN(string text) { return JW(text); }
-
-		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] Jc(string text) { return JW(text); }
-
-		/// <summary>The text as it is.</summary>
-		public static string Ji(string text) { return text ?? ""; }
-
-		/// <summary>UTF-8 bytes as text.</summary>
-		public static string Ji(byte[] bytes) { return JY(bytes); }
-
-		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] ToBytes(string text) { return JW(text); }
-
-		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] GetBytes(string text) { return JW(text); }
+		public static byte[] GetBytes(string text) { return ToBytes(text); }
 
 		/// <summary>The text encoding the components use.</summary>
 		public static Encoding GetEncoding() { return Encoding.UTF8; }
@@ -56,50 +35,42 @@ namespace ODataProvider
 			return encoding.GetBytes(text ?? "");
 		}
 
-		/// <summary>A copy of count bytes from offset.</summary>
-		/// <summary>A copy of count bytes from offset (X and CopyRange are a's other names).</summary>
-		public static byte[] X(byte[] bytes, int offset, int count) { return a(bytes, offset, count); }
-		public static byte[] CopyRange(byte[] bytes, int offset, int count) { return a(bytes, offset, count); }
-
 		/// <summary>The UTF-8 bytes of a setting given as text (a certificate store's path or content).</summary>
-		public static byte[] DecodeString(string text) { return JW(text); }
-
-		/// <summary>Bytes as ASCII text.</summary>
-		/// <summary>A path as given (null as empty).</summary>
-		public static string s(string path) { return path ?? ""; }
+		public static byte[] DecodeString(string text) { return ToBytes(text); }
 
 		/// <summary>Bytes as text in a charset, and text as bytes in a charset.</summary>
-		public static string HS(byte[] bytes, string charset) { return bytes == null ? "" : Encoding.GetEncoding(charset).GetString(bytes); }
-		public static byte[] Hf(string text, string charset) { return text == null ? MimeContext.l : Encoding.GetEncoding(charset).GetBytes(text); }
+		public static string ToText(byte[] bytes, string charset) { return bytes == null ? "" : Encoding.GetEncoding(charset).GetString(bytes); }
+		public static byte[] ToBytes(string text, string charset) { return text == null ? MimeContext.l : Encoding.GetEncoding(charset).GetBytes(text); }
 
 		/// <summary>The text split at the separator (trimmed if asked).</summary>
-		public static string[] K(string text, string separator, bool trim) { return Split(text, separator, trim, false); }
+		public static string[] Split(string text, string separator, bool trim) { return Split(text, separator, trim, false); }
 
 		/// <summary>The number's decimal digits as bytes.</summary>
-		public static byte[] Ja(int value) { return Encoding.ASCII.GetBytes(value.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+		public static byte[] ToDecimalBytes(int value) { return Encoding.ASCII.GetBytes(value.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
 
 		/// <summary>A digest of the bytes (1: MD5) as hex, in ASCII bytes.</summary>
-		public static byte[] Hw(int kind, byte[] bytes)
+		public static byte[] HexDigest(int kind, byte[] bytes)
 		{
 			if (kind != 1) throw new DirectoryException(101, "Unsupported digest " + kind + ".");
-			using (var md5 = System.Security.Cryptography.MD5.Create()) { byte[] hash = md5.ComputeHash(bytes); return s(8, hash, 0, hash.Length, false); }
+			using (var md5 = System.Security.Cryptography.MD5.Create()) { byte[] hash = md5.ComputeHash(bytes); return Encode(8, hash, 0, hash.Length, false); }
 		}
 
-		public static string Jb(byte[] bytes) { return bytes == null ? "" : Encoding.ASCII.GetString(bytes); }
+		/// <summary>Bytes as ASCII text.</summary>
+		public static string ToAsciiText(byte[] bytes) { return bytes == null ? "" : Encoding.ASCII.GetString(bytes); }
 
 		/// <summary>The part of the bytes encoded (8: hex, upper or lower case), as ASCII bytes.</summary>
-		public static byte[] s(int encoding, byte[] bytes, int offset, int count, bool upperCase)
+		public static byte[] Encode(int encoding, byte[] bytes, int offset, int count, bool upperCase)
 		{
 			if (encoding != 8) throw new DirectoryException(101, "Unsupported encoding " + encoding + ".");
 			string hex = BitConverter.ToString(bytes, offset, count).Replace("-", "");
 			return Encoding.ASCII.GetBytes(upperCase ? hex : hex.ToLowerInvariant());
 		}
 
-		/// <summary>The count bytes from the offset encoded (8: hex), as ASCII bytes.</summary>
-		public static byte[] b(int encoding, byte[] bytes, int count, int offset) { return s(encoding, bytes, offset, count, true); }
+		/// <summary>The count bytes from the offset encoded (8: hex, upper case), as ASCII bytes.</summary>
+		public static byte[] EncodeUpperCase(int encoding, byte[] bytes, int count, int offset) { return Encode(encoding, bytes, offset, count, true); }
 
 		/// <summary>Encoded ASCII bytes decoded (8: hex).</summary>
-		public static byte[] IB(int encoding, byte[] encoded)
+		public static byte[] Decode(int encoding, byte[] encoded)
 		{
 			if (encoding != 8) throw new DirectoryException(101, "Unsupported encoding " + encoding + ".");
 			string hex = Encoding.ASCII.GetString(encoded);
@@ -108,7 +79,8 @@ namespace ODataProvider
 			return result;
 		}
 
-		public static byte[] a(byte[] bytes, int offset, int count)
+		/// <summary>A copy of count bytes from offset.</summary>
+		public static byte[] CopyRange(byte[] bytes, int offset, int count)
 		{
 			byte[] result = new byte[count];
 			Array.Copy(bytes, offset, result, 0, count);
@@ -116,7 +88,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>A hexadecimal number's value.</summary>
-		public static int Jm(string hex) { return Convert.ToInt32(hex, 16); }
+		public static int ParseHex(string hex) { return Convert.ToInt32(hex, 16); }
 
 		/// <summary>The text from start up to end.</summary>
 		public static string Substring(string text, int start, int end) { return text.Substring(start, end - start); }

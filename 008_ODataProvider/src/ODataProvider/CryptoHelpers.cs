@@ -84,7 +84,7 @@ namespace ODataProvider
 
 		public static void EncodeIntoBuffer(byte[] amt, int len, ByteBuffer ktD)
 		{
-			ktD.K(ByteUtils.Jb(ByteUtils.s(8, amt, 0, len, true)));
+			ktD.K(ByteUtils.ToAsciiText(ByteUtils.Encode(8, amt, 0, len, true)));
 		}
 
 		public static bool IsAlphanumeric(char c)
@@ -126,7 +126,7 @@ namespace ODataProvider
 			{
 				return;
 			}
-			ktD.a(ByteUtils.IB(8, ByteUtils.Jc(str)));
+			ktD.a(ByteUtils.Decode(8, ByteUtils.ToBytes(str)));
 		}
 
 		public static bool IsHexString(string str)
@@ -193,7 +193,7 @@ namespace ODataProvider
 
 		public static void EncodeBytes(byte[] amt, int len, int offset, ByteBuffer ktD)
 		{
-			ktD.a(ByteUtils.b(8, amt, len, offset));
+			ktD.a(ByteUtils.EncodeUpperCase(8, amt, len, offset));
 		}
 
 		public static long GetFileLength(string fileName)

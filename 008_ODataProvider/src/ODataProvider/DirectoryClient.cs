@@ -50,7 +50,7 @@ namespace ODataProvider
 			if(client!=null && client.IsLogEnabled())
 			{
 				string separator="\r\n==============================================================\r\n";
-				byte[] separatorBytes=ByteUtils.Jc(separator);
+				byte[] separatorBytes=ByteUtils.ToBytes(separator);
 
 				// A separator goes in only once the chosen log already holds data, so a log never
 				// starts with a break line.

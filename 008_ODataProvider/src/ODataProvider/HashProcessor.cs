@@ -122,7 +122,7 @@ namespace ODataProvider
                     {
                         // Only the bytes actually read are passed on, so a short final read does
                         // not hash stale data left from an earlier chunk.
-                        ProcessBuffer(ByteUtils.X(array, 0, num), false);
+                        ProcessBuffer(ByteUtils.CopyRange(array, 0, num), false);
                         AdvanceProgress(num);
                     }
 

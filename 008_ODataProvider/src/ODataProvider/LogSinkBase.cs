@@ -519,7 +519,7 @@ namespace ODataProvider
 				{
 					if (this.transferredDataLimit > 0 && data.Length + read > this.transferredDataLimit) read = (int)(this.transferredDataLimit - data.Length);
 					data.Write(chunk, 0, read);
-					this.OnBinaryValue(1, data.Length, ByteUtils.a(chunk, 0, read));
+					this.OnBinaryValue(1, data.Length, ByteUtils.CopyRange(chunk, 0, read));
 					if (this.transferredDataLimit > 0 && data.Length >= this.transferredDataLimit) break;
 				}
 			}

@@ -308,7 +308,7 @@ namespace ODataProvider
 		/// </param>
 		public  void  SetTempFilePath(string path)
 		{
-			tempFilePath = ByteUtils.s(path);
+			tempFilePath = ByteUtils.ToText(path);
 			return ;
 		}
 		
@@ -449,17 +449,17 @@ namespace ODataProvider
 						{
 							if (v.b().Length > 0)
 							{
-								path = ByteUtils.HS(sourceData, v.b());
+								path = ByteUtils.ToText(sourceData, v.b());
 							}
 							else
 							{
-								path = ByteUtils.Jb(sourceData);
+								path = ByteUtils.ToAsciiText(sourceData);
 							}
 							source = new StreamWrapper(new FileReadStream(path));
 						}
 						catch (System.IO.IOException)
 						{
-							throw new DirectoryException(303, "Could not open file \"" + ByteUtils.Jb(rootPart.E) + "\".");
+							throw new DirectoryException(303, "Could not open file \"" + ByteUtils.ToAsciiText(rootPart.E) + "\".");
 						}
 						break;
 					
@@ -663,7 +663,7 @@ namespace ODataProvider
 				// The preamble is read up to the first "--boundary" that is followed by a
 				// delimiter character. Its length leaves out the boundary text and the two dashes.
 				reader.SetRequireDelimiter(true);
-				reader.SetBoundaryBytes(ByteUtils.Jc("--" + GetBoundary()));
+				reader.SetBoundaryBytes(ByteUtils.ToBytes("--" + GetBoundary()));
 				reader.ReadAllText(v);
 				rootPart.n = reader.GetPosition() - rootPart.elk - (GetBoundary().Length + 2);
 				string boundaryLine = "--" + GetBoundary();
@@ -686,7 +686,7 @@ namespace ODataProvider
 						headerData = reader.ReadAllBytes();
 						if (headerData.Length > 0)
 						{
-							if (!ByteBuffer2.V(headerData, ByteUtils.Jc("--")))
+							if (!ByteBuffer2.V(headerData, ByteUtils.ToBytes("--")))
 							{
 								if (!ByteBuffer2.V(headerData, MimeContext.t))
 								{
@@ -700,7 +700,7 @@ namespace ODataProvider
 					
 					// A header block that starts with "--" is the tail of the closing
 					// "--boundary--" marker, so parsing ends here.
-					if (ByteBuffer2.V(headerData, ByteUtils.Jc("--")))
+					if (ByteBuffer2.V(headerData, ByteUtils.ToBytes("--")))
 					{
 						break;
 					}
@@ -726,7 +726,7 @@ namespace ODataProvider
 					reader.SetRequireDelimiter(true);
 					// Each part body runs until the next "--boundary" that is followed by a
 					// delimiter character.
-					reader.SetBoundaryBytes(ByteUtils.JN(boundaryLine));
+					reader.SetBoundaryBytes(ByteUtils.ToBytes(boundaryLine));
 					if (!reader.DrainStream())
 					{
 						// When the stream ends without another boundary, the part is either kept
@@ -797,7 +797,7 @@ namespace ODataProvider
 				// for later calls.
 				if (GetBoundary().Length == 0)
 				{
-					SetBoundary(boundaryPrefix + ByteUtils.Ji(ByteUtils.Hw(1, ByteUtils.Ja(random.Next()))));
+					SetBoundary(boundaryPrefix + ByteUtils.ToText(ByteUtils.HexDigest(1, ByteUtils.ToDecimalBytes(random.Next()))));
 				}
 			}
 			
@@ -867,7 +867,7 @@ namespace ODataProvider
 			for (int index = 0; index < headers.a(); index++)
 			{
 				MimeHeader header = (MimeHeader) headers.N(index);
-				NotifyHeader(partIndex, header.s(), ByteUtils.Jc(header.G()));
+				NotifyHeader(partIndex, header.s(), ByteUtils.ToBytes(header.G()));
 			}
 			
 			
@@ -877,7 +877,7 @@ namespace ODataProvider
 			// charset, compared without regard to case, is replaced with the text after the colon.
 			if (alternateCharsetNames.Length > 0 && part.elf.Length > 0 && alternateCharsetNames.ToLower().Contains(part.elf.ToLower() + ":"))
 			{
-				String[] entries = ByteUtils.K(alternateCharsetNames, ";", true);
+				String[] entries = ByteUtils.Split(alternateCharsetNames, ";", true);
 				for (int index = 0; index < entries.Length; index++)
 				{
 					if (entries[index].ToLower().StartsWith(part.elf.ToLower() + ":"))
@@ -1033,7 +1033,7 @@ namespace ODataProvider
 			
 			if (includeHeaders)
 			{
-				WriteBytes(target, ByteUtils.JN(headers));
+				WriteBytes(target, ByteUtils.ToBytes(headers));
 			}
 			if (parts.a() > 0)
 			{
@@ -1044,7 +1044,7 @@ namespace ODataProvider
 				{
 					WriteBytes(target, MimeContext.t);
 				}
-				boundaryLine = ByteUtils.JN("--" + GetBoundary());
+				boundaryLine = ByteUtils.ToBytes("--" + GetBoundary());
 				WriteBytes(target, boundaryLine);
 				progressOffset = 0;
 				// totalLength starts at 1 so the division by totalLength in WritePartData can
@@ -1059,13 +1059,13 @@ namespace ODataProvider
 				{
 					part = GetPart(partIndex);
 					WriteBytes(target, MimeContext.t);
-					WriteBytes(target, ByteUtils.JN(BuildHeaderBlock(part)));
+					WriteBytes(target, ByteUtils.ToBytes(BuildHeaderBlock(part)));
 					WriteBytes(target, MimeContext.t);
 					WritePartAt(target, partIndex);
 					WriteBytes(target, MimeContext.t);
 					WriteBytes(target, boundaryLine);
 				}
-				WriteBytes(target, ByteUtils.JN("--\r\n"));
+				WriteBytes(target, ByteUtils.ToBytes("--\r\n"));
 			}
 		}
 		
@@ -1107,13 +1107,13 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
-							path = ByteUtils.HS(sourceData, v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
+							path = ByteUtils.ToText(sourceData, v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
-							path = ByteUtils.Jb(sourceData);
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
+							path = ByteUtils.ToAsciiText(sourceData);
 						}
 						input = new StreamWrapper(new FileReadStream(path));
 						// The source bytes are saved before ResetParts replaces the root, and then
@@ -1127,11 +1127,11 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
 						}
 						input = new ByteArrayStream(rootPart.E);
 						ResetParts();
@@ -1143,11 +1143,11 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
 						}
 						input = inputStream;
 						ResetParts();
@@ -1156,7 +1156,7 @@ namespace ODataProvider
 						break;
 					
 					case 3: 
-						output = new FileWriterStream(new FileWriteStream(ByteUtils.Jb(rootPart.E)));
+						output = new FileWriterStream(new FileWriteStream(ByteUtils.ToAsciiText(rootPart.E)));
 						Encode(output);
 						break;
 					

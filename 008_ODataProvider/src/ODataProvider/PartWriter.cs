@@ -20,7 +20,7 @@ namespace ODataProvider
 		public void P(bool value) { this.encode = value; }
 
 		/// <summary>Sets the data.</summary>
-		public void s(byte[] data, int offset, int count) { this.input = ByteUtils.a(data, offset, count); }
+		public void s(byte[] data, int offset, int count) { this.input = ByteUtils.CopyRange(data, offset, count); }
 
 		/// <summary>Sets the data.</summary>
 		public void F(byte[] data) { this.input = data ?? MimeContext.l; }

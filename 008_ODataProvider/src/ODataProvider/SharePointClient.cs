@@ -276,7 +276,7 @@ namespace ODataProvider
 				// Skips the 4 characters of "msg=" and keeps the rest of that line as the error
 				// text thrown to the caller.
 				decoded.q(messageIndex + 4, decoded.kk('\n', messageIndex));
-				throw new DirectoryException(909, ByteUtils.JY(decoded.m()));
+				throw new DirectoryException(909, ByteUtils.ToText(decoded.m()));
 			}
 		}
 

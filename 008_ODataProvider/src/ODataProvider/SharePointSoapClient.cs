@@ -484,7 +484,7 @@ namespace ODataProvider
         }
         public void AppendResponseBytes(byte[] data, int length)
         {
-            ResponseBuffer.K(ByteUtils.JY(data));
+            ResponseBuffer.K(ByteUtils.ToText(data));
         }
         public string GetRequest()
         {
@@ -528,7 +528,7 @@ namespace ODataProvider
         }
         public void SendHttpRequest(string text, ByteBuffer output)
         {
-            byte[] data = ByteUtils.JN(text);
+            byte[] data = ByteUtils.ToBytes(text);
             PartWriter writer = new PartWriter(null, new object());
             writer.P(false);
             writer.s(data, 0, data.Length);
@@ -898,7 +898,7 @@ namespace ODataProvider
                 int read = input.gC(chunk, 0, chunk.Length);
                 while (read > 0)
                 {
-                    output.a(ByteUtils.a(chunk, 0, read));
+                    output.a(ByteUtils.CopyRange(chunk, 0, read));
                     chunk = new byte[30720];
                     read = input.gC(chunk, 0, chunk.Length);
                 }
@@ -925,7 +925,7 @@ namespace ODataProvider
                     chunk = new byte[size];
                     stream.gC(chunk, 0, size);
                     remaining -= size;
-                    output.a(ByteUtils.a(chunk, 0, size));
+                    output.a(ByteUtils.CopyRange(chunk, 0, size));
                 }
                 stream.ME();
             }
@@ -1511,7 +1511,7 @@ namespace ODataProvider
                 body.kB("PARAM_IDCRL_POLICY", servicePolicy.l());
                 http.be(0);
                 http.GI("application/soap+xml; charset=utf-8");
-                http.GN(ByteUtils.JW(body.l()));
+                http.GN(ByteUtils.ToBytes(body.l()));
                 http.Gp(StsEndpoint.l());
                 http.GK(2);
             }
@@ -1548,10 +1548,10 @@ namespace ODataProvider
                 }
                 body.K("&");
                 http.GI("application/x-www-form-urlencoded");
-                http.GN(ByteUtils.JW(body.l()));
+                http.GN(ByteUtils.ToBytes(body.l()));
                 http.V(realmUrl);
                 parser.Flush();
-                parser.AppendString(ByteUtils.JY(http.Im()));
+                parser.AppendString(ByteUtils.ToText(http.Im()));
                 found = parser.HasNode("/RealmInfo/STSAuthURL/");
                 skip = found;
                 if (!skip)
@@ -1656,10 +1656,10 @@ namespace ODataProvider
                 body.kB("TOURL", stsUrl.l());
                 body.kB("PARAM_CREATEDTIME", created.l());
                 body.kB("PARAM_EXPIREDTIME", expires.l());
-                http.GN(ByteUtils.JW(body.l()));
+                http.GN(ByteUtils.ToBytes(body.l()));
                 http.V(stsUrl.l());
                 parser.Flush();
-                parser.AppendString(ByteUtils.JY(http.Im()));
+                parser.AppendString(ByteUtils.ToText(http.Im()));
                 found = parser.ExistsNode("/Envelope/Body/RequestSecurityTokenResponse/RequestedSecurityToken/Assertion");
                 skip = found;
                 if (!skip)
@@ -1704,12 +1704,12 @@ namespace ODataProvider
                 body.kB("PARAM_IDCRL_POLICY", servicePolicy.l());
                 http.be(0);
                 http.GI("application/soap+xml; charset=utf-8");
-                http.GN(ByteUtils.JW(body.l()));
+                http.GN(ByteUtils.ToBytes(body.l()));
                 http.Gp(StsEndpoint.l());
                 http.GK(2);
             }
             parser.Flush();
-            parser.AppendString(ByteUtils.JY(http.Im()));
+            parser.AppendString(ByteUtils.ToText(http.Im()));
             found = parser.HasNode("/Envelope/Body/RequestSecurityTokenResponse/RequestedSecurityToken/BinarySecurityToken/");
             skip = found;
             if (!skip)
@@ -1905,7 +1905,7 @@ namespace ODataProvider
             http.bt("SOAPAction: \"http://schemas.microsoft.com/sharepoint/soap/Login\"");
             http.GN(body.m());
             http.V(url.l());
-            response.O(ByteUtils.JY(http.Im()));
+            response.O(ByteUtils.ToText(http.Im()));
             start = response.d("<CookieName>");
             flag = start != -1;
             if (!flag)
@@ -2045,12 +2045,12 @@ namespace ODataProvider
                                     {
                                         throw new DirectoryException(909, "You must set TransferredRequest to On first.");
                                     }
-                                    return ByteUtils.Ji(ech) + ByteUtils.Ji(eci.V());
+                                    return ByteUtils.ToText(ech) + ByteUtils.ToText(eci.V());
                                 }
                                 skip = !setting.r("FullResponse") || !setting.m();
                                 if (!skip)
                                 {
-                                    return hb() + "\r\n" + IN() + "\r\n" + ByteUtils.JY(Im());
+                                    return hb() + "\r\n" + IN() + "\r\n" + ByteUtils.ToText(Im());
                                 }
                                 skip = !setting.r("SPOnlineSecurityCookies");
                                 if (!skip)

@@ -35,7 +35,7 @@ namespace ODataProvider
 
 		public string GetResponseText()
 		{
-			return ByteUtils.JY(this.hm());
+			return ByteUtils.ToText(this.hm());
 		}
 
 		protected internal override string ResolveAttribute(IParameterSource parameter)
@@ -70,7 +70,7 @@ namespace ODataProvider
 			}
 			else if (parameter.r("SOAPResponse") && parameter.m())
 			{
-				return ByteUtils.JY(this.Im());
+				return ByteUtils.ToText(this.Im());
 			}
 			else if (parameter.r("MethodAttributes"))
 			{
@@ -175,7 +175,7 @@ namespace ODataProvider
 		public string GetRequestText()
 		{
 			byte[] data = this.Im();
-			return ByteUtils.JY((data.Length != 0) ? data : this.hm());
+			return ByteUtils.ToText((data.Length != 0) ? data : this.hm());
 		}
 
 		public void SetResultFormat(int format)
@@ -455,7 +455,7 @@ namespace ODataProvider
 			for (int i = 0; i < this.GetParameterList().a(); i++)
 			{
 				NamespaceEntry entry = (NamespaceEntry)this.GetParameterList().O(i);
-				if (ByteUtils.Hv(envelopeNamespace, entry.O()))
+				if (ByteUtils.EqualsIgnoreCase(envelopeNamespace, entry.O()))
 				{
 					return entry.W();
 				}
@@ -478,7 +478,7 @@ namespace ODataProvider
 			{
 				throw new DirectoryException(172, "No method URI. Please specify a valid MethodURI.");
 			}
-			if (ByteUtils.sr(this.hN()))
+			if (ByteUtils.IsNullOrEmpty(this.hN()))
 			{
 				this.GI(this.GetContentType());
 			}

@@ -22,7 +22,7 @@ namespace ODataProvider
 		public SoapParameter(string name, byte[] value, int length)
 		{
 			this.name = name;
-			this.value = ByteUtils.a(value ?? MimeContext.l, 0, length);
+			this.value = ByteUtils.CopyRange(value ?? MimeContext.l, 0, length);
 			this.attributes = "";
 		}
 
@@ -39,7 +39,7 @@ namespace ODataProvider
 		public string Y() { return Encoding.UTF8.GetString(this.value); }
 
 		/// <summary>count bytes of the value from offset.</summary>
-		public byte[] N(int offset, int count) { return ByteUtils.a(this.value, offset, count); }
+		public byte[] N(int offset, int count) { return ByteUtils.CopyRange(this.value, offset, count); }
 	}
 
 	/// <summary>Receives the events of a SOAP client (the HTTP transfer's, passed on).</summary>

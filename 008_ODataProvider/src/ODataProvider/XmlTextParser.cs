@@ -1047,7 +1047,7 @@ namespace ODataProvider
         try
         {
           // The cast to char truncates code points above U+FFFF to 16 bits.
-          if ( buffer[start + 1] == 'x' ) { result.Append( (char) ByteUtils.Jm( buffer.ToString( start + 2, end - ( start + 2 ) ) ) ) ; }
+          if ( buffer[start + 1] == 'x' ) { result.Append( (char) ByteUtils.ParseHex( buffer.ToString( start + 2, end - ( start + 2 ) ) ) ) ; }
           else { result.Append( (char) Int32.Parse( buffer.ToString( start + 1, end - ( start + 1 ) ) ) ) ; }
         }
         catch(Exception) { }
@@ -1177,7 +1177,7 @@ namespace ODataProvider
       ElementTag tag;
       // The SCRIPT check is case-insensitive, and the length test avoids the compare for most
       // names.
-      if ( elementName.Length == 6 && ByteUtils.Hv( "SCRIPT", elementName ) ) { inScript = true; }
+      if ( elementName.Length == 6 && ByteUtils.EqualsIgnoreCase( "SCRIPT", elementName ) ) { inScript = true; }
       if ( buildDom || checkElements )
       {
         if ( checkElements ) { tag = ResolveElementTag( elementName, true ) ; }
@@ -1216,7 +1216,7 @@ namespace ODataProvider
       XmlNode parent;
       List<NamespaceEntry> removed;
       NamespaceEntry entry;
-      if ( inScript && ByteUtils.Hv( name, "SCRIPT" ) ) { inScript = false; }
+      if ( inScript && ByteUtils.EqualsIgnoreCase( name, "SCRIPT" ) ) { inScript = false; }
       if (buildDom || checkElements)
       {
         if (checkElements) { tag = ResolveElementTag( name, false ); }
@@ -1316,7 +1316,7 @@ namespace ODataProvider
             String value ;
             name = match.G( 1 ) ;
             value = match.G( 3 ) ;
-            if ( ByteUtils.Hv( name, "encoding" ) ) { declaredEncoding = value ; }
+            if ( ByteUtils.EqualsIgnoreCase( name, "encoding" ) ) { declaredEncoding = value ; }
             if ( attributeEvents ) { OnAttributeChanged( name, value ) ; }
             else { Attributes.Add( new AttributeEntry( name, "", "", value ) ) ; }
           }
