@@ -42,7 +42,7 @@ namespace ODataProvider
 			int posx = position;
 			while (true)
 			{
-				posx = ByteBuffer2.a(buffer, boundary, posx, length);
+				posx = ByteBuffer2.IndexOf(buffer, boundary, posx, length);
 				// In delimiter mode, a match only counts when the next byte is "-", a line break,
 				// a space or a tab. This stops "--abc" from matching inside "--abcd".
 				if (requireDelimiter && posx != - 1 && length > posx + boundary.Length)
@@ -241,14 +241,14 @@ namespace ODataProvider
 			{
 				while ((count = this.Read(chunk)) >= 0)
 				{
-					output.V(chunk, 0, count);
+					output.Append(chunk, 0, count);
 				}
 			}
 			catch (System.IO.IOException ex)
 			{
 				throw (new DirectoryException(ex));
 			}
-			return decoder.l(output.V());
+			return decoder.l(output.ToArray());
 		}
 		
 		internal  byte[] ReadAllBytes()
@@ -263,7 +263,7 @@ namespace ODataProvider
 			{
 				while ((count = this.Read(chunk)) >= 0)
 				{
-					output.V(chunk, 0, count);
+					output.Append(chunk, 0, count);
 				}
 			}
 			catch (System.IO.IOException ex)
@@ -271,7 +271,7 @@ namespace ODataProvider
 				throw (new DirectoryException(ex));
 			}
 
-			return output.V();
+			return output.ToArray();
 		}
 		
 		internal  long  GetPosition()

@@ -15,41 +15,35 @@ namespace ODataProvider
 
 		public ByteBuffer2() { }
 
-		public ByteBuffer2(byte[] bytes) { this.W(bytes); }
+		public ByteBuffer2(byte[] bytes) { this.Append(bytes); }
 
 		/// <summary>Sets the text encoding by name.</summary>
-		public void q(string encodingName) { this.encoding = Encoding.GetEncoding(encodingName); }
+		public void SetEncoding(string encodingName) { this.encoding = Encoding.GetEncoding(encodingName); }
 
 		/// <summary>Appends text.</summary>
-		public void r(string text) { if (text != null) this.data.AddRange(this.encoding.GetBytes(text)); }
+		public void AppendText(string text) { if (text != null) this.data.AddRange(this.encoding.GetBytes(text)); }
 
 		/// <summary>Appends bytes.</summary>
-		public void W(byte[] bytes) { if (bytes != null) this.data.AddRange(bytes); }
-
-		/// <summary>Appends bytes.</summary>
-		public void d(byte[] bytes) { this.W(bytes); }
+		public void Append(byte[] bytes) { if (bytes != null) this.data.AddRange(bytes); }
 
 		/// <summary>Appends count bytes from offset.</summary>
-		public void a(byte[] bytes, int offset, int count)
+		public void Append(byte[] bytes, int offset, int count)
 		{
 			for (int i = 0; i < count; i++) this.data.Add(bytes[offset + i]);
 		}
 
 		/// <summary>The first count bytes.</summary>
-		public byte[] a(long count)
+		public byte[] GetFirstBytes(long count)
 		{
 			int n = (int)Math.Min(count, this.data.Count);
 			return this.data.GetRange(0, n).ToArray();
 		}
 
 		/// <summary>The content.</summary>
-		public byte[] V() { return this.data.ToArray(); }
-
-		/// <summary>Appends a part of the bytes.</summary>
-		public void V(byte[] bytes, int offset, int count) { this.a(bytes, offset, count); }
+		public byte[] ToArray() { return this.data.ToArray(); }
 
 		/// <summary>The index of the pattern in the buffer from the start, searched below the length, or -1.</summary>
-		public static int a(byte[] buffer, byte[] pattern, int start, int length)
+		public static int IndexOf(byte[] buffer, byte[] pattern, int start, int length)
 		{
 			for (int i = Math.Max(start, 0); i + pattern.Length <= length; i++)
 			{
@@ -64,7 +58,7 @@ namespace ODataProvider
 		public string GetText() { return this.encoding.GetString(this.data.ToArray()); }
 
 		/// <summary>Whether the bytes start with the prefix.</summary>
-		public static bool V(byte[] bytes, byte[] prefix)
+		public static bool StartsWith(byte[] bytes, byte[] prefix)
 		{
 			if (bytes == null || prefix == null || bytes.Length < prefix.Length) return false;
 			for (int i = 0; i < prefix.Length; i++) if (bytes[i] != prefix[i]) return false;

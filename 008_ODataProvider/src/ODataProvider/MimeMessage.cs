@@ -620,9 +620,9 @@ namespace ODataProvider
 			if (headerBytes.Length == 0)
 			{
 				ByteBuffer2 headerBuffer = new ByteBuffer2();
-				headerBuffer.d(reader.ReadAllBytes());
-				headerBuffer.W(MimeContext.t);
-				headerBytes = headerBuffer.V();
+				headerBuffer.Append(reader.ReadAllBytes());
+				headerBuffer.Append(MimeContext.t);
+				headerBytes = headerBuffer.ToArray();
 			}
 			
 			ApplyHeaders(rootPart);
@@ -686,13 +686,13 @@ namespace ODataProvider
 						headerData = reader.ReadAllBytes();
 						if (headerData.Length > 0)
 						{
-							if (!ByteBuffer2.V(headerData, ByteUtils.ToBytes("--")))
+							if (!ByteBuffer2.StartsWith(headerData, ByteUtils.ToBytes("--")))
 							{
-								if (!ByteBuffer2.V(headerData, MimeContext.t))
+								if (!ByteBuffer2.StartsWith(headerData, MimeContext.t))
 								{
 									ByteBuffer2 prefixed = new ByteBuffer2(MimeContext.t);
-									prefixed.W(headerData);
-									headerData = prefixed.V();
+									prefixed.Append(headerData);
+									headerData = prefixed.ToArray();
 								}
 							}
 						}
@@ -700,7 +700,7 @@ namespace ODataProvider
 					
 					// A header block that starts with "--" is the tail of the closing
 					// "--boundary--" marker, so parsing ends here.
-					if (ByteBuffer2.V(headerData, ByteUtils.ToBytes("--")))
+					if (ByteBuffer2.StartsWith(headerData, ByteUtils.ToBytes("--")))
 					{
 						break;
 					}
@@ -709,12 +709,12 @@ namespace ODataProvider
 					// The first two bytes are assumed to be the line break that followed the
 					// boundary. They are dropped and the terminator is added again, so
 					// ApplyHeaders sees a well-formed block.
-					if (ByteBuffer2.V(headerData, MimeContext.t))
+					if (ByteBuffer2.StartsWith(headerData, MimeContext.t))
 					{
 						ByteBuffer2 trimmed = new ByteBuffer2();
-						trimmed.a(headerData, 2, headerData.Length - 2);
-						trimmed.W(MimeContext.t);
-						headerBytes = trimmed.V();
+						trimmed.Append(headerData, 2, headerData.Length - 2);
+						trimmed.Append(MimeContext.t);
+						headerBytes = trimmed.ToArray();
 					}
 					else
 					{

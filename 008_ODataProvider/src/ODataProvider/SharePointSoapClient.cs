@@ -2045,7 +2045,7 @@ namespace ODataProvider
                                     {
                                         throw new DirectoryException(909, "You must set TransferredRequest to On first.");
                                     }
-                                    return ByteUtils.ToText(ech) + ByteUtils.ToText(eci.V());
+                                    return ByteUtils.ToText(ech) + ByteUtils.ToText(eci.ToArray());
                                 }
                                 skip = !setting.r("FullResponse") || !setting.m();
                                 if (!skip)

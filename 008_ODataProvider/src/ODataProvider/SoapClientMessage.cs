@@ -485,8 +485,8 @@ namespace ODataProvider
 			string prefix = this.GetEnvelopePrefix();
 			string envelopeNamespace = this.GetEnvelopeNamespace();
 			ByteBuffer2 buffer = new ByteBuffer2();
-			buffer.q("UTF-8");
-			buffer.r("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
+			buffer.SetEncoding("UTF-8");
+			buffer.AppendText("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
 			string[] array = new string[7];
 			array[0] = "<";
 			array[1] = prefix;
@@ -495,7 +495,7 @@ namespace ODataProvider
 			array[4] = "=\"";
 			array[5] = envelopeNamespace;
 			array[6] = "\"";
-			buffer.r(string.Concat(array));
+			buffer.AppendText(string.Concat(array));
 			if (this.encodingStyle.Length > 0)
 			{
 				array = new string[7];
@@ -506,7 +506,7 @@ namespace ODataProvider
 				array[4] = "=\"";
 				array[5] = this.encodingStyle;
 				array[6] = "\"";
-				buffer.r(string.Concat(array));
+				buffer.AppendText(string.Concat(array));
 			}
 			for (int i = 0; i < this.xmlParser.GetNamespaceCount(); i++)
 			{
@@ -519,10 +519,10 @@ namespace ODataProvider
 					array[2] = "=\"";
 					array[3] = entry.O();
 					array[4] = "\"";
-					buffer.r(string.Concat(array));
+					buffer.AppendText(string.Concat(array));
 				}
 			}
-			buffer.r(">");
+			buffer.AppendText(">");
 			if (this.headerXml.Length > 0)
 			{
 				array = new string[7];
@@ -533,32 +533,32 @@ namespace ODataProvider
 				array[4] = "</";
 				array[5] = prefix;
 				array[6] = ":Header>";
-				buffer.r(string.Concat(array));
+				buffer.AppendText(string.Concat(array));
 			}
-			buffer.r("<" + prefix + ":Body><");
+			buffer.AppendText("<" + prefix + ":Body><");
 			if (this.methodNamespacePrefix.Length > 0)
 			{
-				buffer.r(this.methodNamespacePrefix + ":");
+				buffer.AppendText(this.methodNamespacePrefix + ":");
 			}
-			buffer.r(this.methodName);
+			buffer.AppendText(this.methodName);
 			if (this.methodUri.Length > 0)
 			{
-				buffer.r(" xmlns");
+				buffer.AppendText(" xmlns");
 				if (this.methodNamespacePrefix.Length > 0)
 				{
-					buffer.r(":" + this.methodNamespacePrefix);
+					buffer.AppendText(":" + this.methodNamespacePrefix);
 				}
-				buffer.r("=\"" + this.methodUri + "\"");
+				buffer.AppendText("=\"" + this.methodUri + "\"");
 			}
 			if (this.methodAttributes != null && this.methodAttributes.Length > 0)
 			{
 				if (!this.methodAttributes.StartsWith(" "))
 				{
-					buffer.r(" ");
+					buffer.AppendText(" ");
 				}
-				buffer.r(this.methodAttributes);
+				buffer.AppendText(this.methodAttributes);
 			}
-			buffer.r(">");
+			buffer.AppendText(">");
 			for (int i = 0; i < this.parameters.a(); i++)
 			{
 				SoapParameter parameter = (SoapParameter)this.parameters.N(i);
@@ -582,17 +582,17 @@ namespace ODataProvider
 						}
 						attributes = " " + attributes;
 					}
-					buffer.r("<" + name + attributes + ">");
+					buffer.AppendText("<" + name + attributes + ">");
 					int length = parameter.V();
 					if (length == 0)
 					{
-						buffer.r("");
+						buffer.AppendText("");
 					}
 					else if (this.resultFormat == 0)
 					{
 						string value = parameter.Y();
 						value = SoapClientMessage.EscapeXml(value, false);
-						buffer.r(value);
+						buffer.AppendText(value);
 					}
 					else
 					{
@@ -601,25 +601,25 @@ namespace ODataProvider
 						while (remaining > 0)
 						{
 							int chunk = (remaining > 65536) ? 65536 : remaining;
-							buffer.W(parameter.N(offset, chunk));
+							buffer.Append(parameter.N(offset, chunk));
 							remaining -= chunk;
 							offset += chunk;
 						}
 					}
-					buffer.r("</" + name + ">");
+					buffer.AppendText("</" + name + ">");
 				}
 			}
 			if (this.methodNamespacePrefix.Length > 0)
 			{
-				buffer.r("</" + this.methodNamespacePrefix + ":");
+				buffer.AppendText("</" + this.methodNamespacePrefix + ":");
 			}
 			else
 			{
-				buffer.r("</");
+				buffer.AppendText("</");
 			}
-			buffer.r(this.methodName + "></" + prefix + ":Body>");
-			buffer.r("</" + prefix + ":Envelope>");
-			this.GN(buffer.V());
+			buffer.AppendText(this.methodName + "></" + prefix + ":Body>");
+			buffer.AppendText("</" + prefix + ":Envelope>");
+			this.GN(buffer.ToArray());
 		}
 
 		protected internal void LoadRequestDocument()
