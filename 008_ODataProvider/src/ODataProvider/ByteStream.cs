@@ -64,7 +64,7 @@ namespace ODataProvider
 		protected byte[] ToArray()
 		{
 			MemoryStream memory = this.stream as MemoryStream;
-			return memory != null ? memory.ToArray() : MimeContext.l;
+			return memory != null ? memory.ToArray() : MimeContext.EmptyBytes;
 		}
 
 		/// <summary>Closes the stream.</summary>

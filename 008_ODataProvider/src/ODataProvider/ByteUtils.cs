@@ -20,7 +20,7 @@ namespace ODataProvider
 		public static string ToText(string text) { return text ?? ""; }
 
 		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] ToBytes(string text) { return text == null ? MimeContext.l : Encoding.UTF8.GetBytes(text); }
+		public static byte[] ToBytes(string text) { return text == null ? MimeContext.EmptyBytes : Encoding.UTF8.GetBytes(text); }
 
 		/// <summary>The text as UTF-8 bytes.</summary>
 		public static byte[] GetBytes(string text) { return ToBytes(text); }
@@ -40,7 +40,7 @@ namespace ODataProvider
 
 		/// <summary>Bytes as text in a charset, and text as bytes in a charset.</summary>
 		public static string ToText(byte[] bytes, string charset) { return bytes == null ? "" : Encoding.GetEncoding(charset).GetString(bytes); }
-		public static byte[] ToBytes(string text, string charset) { return text == null ? MimeContext.l : Encoding.GetEncoding(charset).GetBytes(text); }
+		public static byte[] ToBytes(string text, string charset) { return text == null ? MimeContext.EmptyBytes : Encoding.GetEncoding(charset).GetBytes(text); }
 
 		/// <summary>The text split at the separator (trimmed if asked).</summary>
 		public static string[] Split(string text, string separator, bool trim) { return Split(text, separator, trim, false); }

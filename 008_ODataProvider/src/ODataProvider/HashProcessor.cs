@@ -135,7 +135,7 @@ namespace ODataProvider
 
                 // The final call with an empty block finishes the digest and stores it in output.
                 // It must run after the loop even when the input was empty.
-                ProcessBuffer(MimeContext.l, true);
+                ProcessBuffer(MimeContext.EmptyBytes, true);
             }
             catch (IOException ex)
             {

@@ -16,7 +16,7 @@ namespace ODataProvider
 	{
 		private string url = "";
 		private int method = 2;
-		protected internal byte[] postData = MimeContext.l;
+		protected internal byte[] postData = MimeContext.EmptyBytes;
 		private string contentType = "";
 		private string charset = "";
 		private string user = "";
@@ -36,7 +36,7 @@ namespace ODataProvider
 		private object localHost;
 		private List<HttpCookieEntry> cookies = new List<HttpCookieEntry>();
 		private string sendCookies = "";
-		private byte[] transferredData = MimeContext.l;
+		private byte[] transferredData = MimeContext.EmptyBytes;
 		private string transferredHeaders = "";
 		private string statusLine = "";
 		private string responseContentType = "";
@@ -77,7 +77,7 @@ namespace ODataProvider
 		public void GK(int action) { this.Gs(action); }
 
 		/// <summary>Sets the body to post.</summary>
-		public void GN(byte[] value) { this.postData = value ?? MimeContext.l; }
+		public void GN(byte[] value) { this.postData = value ?? MimeContext.EmptyBytes; }
 
 		/// <summary>Sets the body to post.</summary>
 		public void SetPostData(byte[] value) { this.GN(value); }
@@ -275,7 +275,7 @@ namespace ODataProvider
 			}
 			if (action == 4)
 			{
-				this.transferredData = MimeContext.l;
+				this.transferredData = MimeContext.EmptyBytes;
 				this.transferredHeaders = "";
 				this.statusLine = "";
 				this.responseContentType = "";
@@ -288,7 +288,7 @@ namespace ODataProvider
 		/// <summary>Clears the request's body, content type and extra headers before a new request.</summary>
 		public void kB()
 		{
-			this.postData = MimeContext.l;
+			this.postData = MimeContext.EmptyBytes;
 			this.contentType = "";
 			this.otherHeaders = "";
 		}
@@ -309,7 +309,7 @@ namespace ODataProvider
 		public virtual void Reset()
 		{
 			this.GK(2);
-			this.postData = MimeContext.l;
+			this.postData = MimeContext.EmptyBytes;
 			this.contentType = "";
 			this.authorization = "";
 			this.otherHeaders = "";
@@ -443,7 +443,7 @@ namespace ODataProvider
 			if (this.keepRequest)
 			{
 				this.ech = this.requestHeaders.GetText();
-				this.eci = new ByteBuffer2(hasBody ? this.postData : MimeContext.l);
+				this.eci = new ByteBuffer2(hasBody ? this.postData : MimeContext.EmptyBytes);
 			}
 			this.Gs(4);
 			HttpWebResponse response = null;
@@ -452,7 +452,7 @@ namespace ODataProvider
 				this.OnBeginArray(0);
 				if (hasBody)
 				{
-					byte[] body = this.postData ?? MimeContext.l;
+					byte[] body = this.postData ?? MimeContext.EmptyBytes;
 					if (this.attachedFile.Length > 0 || (verb == "POST" && this.eal != null))
 					{
 						MemoryStream whole = new MemoryStream();

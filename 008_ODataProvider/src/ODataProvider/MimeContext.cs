@@ -11,14 +11,11 @@ namespace ODataProvider
 	internal class MimeContext : IDisposable
 	{
 		/// <summary>No bytes.</summary>
-		public static readonly byte[] l = new byte[0];
-
-		/// <summary>No bytes.</summary>
-		public static readonly byte[] EmptyBytes = l;
+		public static readonly byte[] EmptyBytes = new byte[0];
 
 		/// <summary>A line break, and the blank line that ends a header block.</summary>
-		public static readonly byte[] t = Encoding.ASCII.GetBytes("\r\n");
-		public static readonly byte[] dxa = Encoding.ASCII.GetBytes("\r\n\r\n");
+		public static readonly byte[] CrLf = Encoding.ASCII.GetBytes("\r\n");
+		public static readonly byte[] CrLfCrLf = Encoding.ASCII.GetBytes("\r\n\r\n");
 
 		/// <summary>The error raised during the current operation, thrown when it ends.</summary>
 		protected internal DirectoryException C;

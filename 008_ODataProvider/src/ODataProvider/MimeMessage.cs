@@ -14,8 +14,8 @@ namespace ODataProvider
 		private  bool dontQuoteBoundary = false;
 		private  bool includeHeaders = false;
 		private  bool allowBlankLineBeforeHeaders = false;
-		private  byte[] headerBytes = MimeContext.l;
-		private  byte[] sourceData = MimeContext.l;
+		private  byte[] headerBytes = MimeContext.EmptyBytes;
+		private  byte[] sourceData = MimeContext.EmptyBytes;
 		private  long totalLength = 0;
 		private  int progressOffset = 0;
 		private  bool dontFoldHeaders = false;
@@ -52,8 +52,8 @@ namespace ODataProvider
 			dontQuoteBoundary = false;
 			includeHeaders = false;
 			allowBlankLineBeforeHeaders = false;
-			headerBytes = MimeContext.l;
-			sourceData = MimeContext.l;
+			headerBytes = MimeContext.EmptyBytes;
+			sourceData = MimeContext.EmptyBytes;
 			totalLength = 0;
 			progressOffset = 0;
 			dontFoldHeaders = false;
@@ -361,7 +361,7 @@ namespace ODataProvider
 		/// </param>
 		public  void  SetBody(byte[] value)
 		{
-			rootPart.E = (value != null)?value:MimeContext.l;
+			rootPart.E = (value != null)?value:MimeContext.EmptyBytes;
 			return ;
 		}
 		
@@ -610,18 +610,18 @@ namespace ODataProvider
 		{
 			ProgressStream progress;
 			BoundaryStream reader;
-			// Header parsing stops at the first occurrence of MimeContext.dxa, and progress for
+			// Header parsing stops at the first occurrence of MimeContext.CrLfCrLf, and progress for
 			// the whole read is mapped onto the range 0 to 100.
-			reader = new BoundaryStream(progress = new ProgressStream(source, length, 0, 100, this, dxf), MimeContext.dxa);
+			reader = new BoundaryStream(progress = new ProgressStream(source, length, 0, 100, this, dxf), MimeContext.CrLfCrLf);
 			
 			// When headerBytes is empty, the headers are read from the stream itself and
-			// MimeContext.t is added to the end. When headerBytes has already been filled (for
+			// MimeContext.CrLf is added to the end. When headerBytes has already been filled (for
 			// example from the content type), the stream is treated as body only.
 			if (headerBytes.Length == 0)
 			{
 				ByteBuffer2 headerBuffer = new ByteBuffer2();
 				headerBuffer.Append(reader.ReadAllBytes());
-				headerBuffer.Append(MimeContext.t);
+				headerBuffer.Append(MimeContext.CrLf);
 				headerBytes = headerBuffer.ToArray();
 			}
 			
@@ -675,11 +675,11 @@ namespace ODataProvider
 				{
 					
 					reader.SetRequireDelimiter(false);
-					reader.SetBoundaryBytes(MimeContext.dxa);
+					reader.SetBoundaryBytes(MimeContext.CrLfCrLf);
 					byte[] headerData = reader.ReadAllBytes();
 					// With the blank-line option on, one empty header block is skipped. The
-					// following block is given a MimeContext.t prefix unless it already starts
-					// with "--" or MimeContext.t, so that the trimming below treats it like a
+					// following block is given a MimeContext.CrLf prefix unless it already starts
+					// with "--" or MimeContext.CrLf, so that the trimming below treats it like a
 					// normal block.
 					if (headerData.Length == 0 && GetAllowBlankLineBeforeHeaders())
 					{
@@ -688,9 +688,9 @@ namespace ODataProvider
 						{
 							if (!ByteBuffer2.StartsWith(headerData, ByteUtils.ToBytes("--")))
 							{
-								if (!ByteBuffer2.StartsWith(headerData, MimeContext.t))
+								if (!ByteBuffer2.StartsWith(headerData, MimeContext.CrLf))
 								{
-									ByteBuffer2 prefixed = new ByteBuffer2(MimeContext.t);
+									ByteBuffer2 prefixed = new ByteBuffer2(MimeContext.CrLf);
 									prefixed.Append(headerData);
 									headerData = prefixed.ToArray();
 								}
@@ -709,16 +709,16 @@ namespace ODataProvider
 					// The first two bytes are assumed to be the line break that followed the
 					// boundary. They are dropped and the terminator is added again, so
 					// ApplyHeaders sees a well-formed block.
-					if (ByteBuffer2.StartsWith(headerData, MimeContext.t))
+					if (ByteBuffer2.StartsWith(headerData, MimeContext.CrLf))
 					{
 						ByteBuffer2 trimmed = new ByteBuffer2();
 						trimmed.Append(headerData, 2, headerData.Length - 2);
-						trimmed.Append(MimeContext.t);
+						trimmed.Append(MimeContext.CrLf);
 						headerBytes = trimmed.ToArray();
 					}
 					else
 					{
-						headerBytes = MimeContext.l;
+						headerBytes = MimeContext.EmptyBytes;
 					}
 					ApplyHeaders(childPart);
 					childPart.elk = reader.GetPosition();
@@ -1042,7 +1042,7 @@ namespace ODataProvider
 				// finally "--" with a line break.
 				if (leadingNewLine)
 				{
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 				}
 				boundaryLine = ByteUtils.ToBytes("--" + GetBoundary());
 				WriteBytes(target, boundaryLine);
@@ -1058,11 +1058,11 @@ namespace ODataProvider
 				for (partIndex = 0; partIndex < parts.a(); partIndex++)
 				{
 					part = GetPart(partIndex);
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 					WriteBytes(target, ByteUtils.ToBytes(BuildHeaderBlock(part)));
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 					WritePartAt(target, partIndex);
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 					WriteBytes(target, boundaryLine);
 				}
 				WriteBytes(target, ByteUtils.ToBytes("--\r\n"));

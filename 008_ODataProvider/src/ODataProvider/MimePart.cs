@@ -23,7 +23,7 @@ namespace ODataProvider
 		public long elk;
 		public long n;
 		/// <summary>The body bytes.</summary>
-		public byte[] E = MimeContext.l;
+		public byte[] E = MimeContext.EmptyBytes;
 		/// <summary>The body, decoded from the message source on first use.</summary>
 		public byte[] GetContent()
 		{

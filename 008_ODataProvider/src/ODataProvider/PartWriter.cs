@@ -10,8 +10,8 @@ namespace ODataProvider
 	internal sealed class PartWriter : MimeContext
 	{
 		private bool encode = true;
-		private byte[] input = MimeContext.l;
-		private byte[] output = MimeContext.l;
+		private byte[] input = MimeContext.EmptyBytes;
+		private byte[] output = MimeContext.EmptyBytes;
 		private int format;
 
 		public PartWriter(object owner, object options) : base(owner, options) { }
@@ -23,7 +23,7 @@ namespace ODataProvider
 		public void s(byte[] data, int offset, int count) { this.input = ByteUtils.CopyRange(data, offset, count); }
 
 		/// <summary>Sets the data.</summary>
-		public void F(byte[] data) { this.input = data ?? MimeContext.l; }
+		public void F(byte[] data) { this.input = data ?? MimeContext.EmptyBytes; }
 
 		/// <summary>Sets the format.</summary>
 		public void W(int value) { this.format = value; }

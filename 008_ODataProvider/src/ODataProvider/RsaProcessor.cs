@@ -461,7 +461,7 @@ namespace ODataProvider
 				}
 				// The digest is written to target only by this final call. Without it, the hash
 				// would stay empty.
-				CryptoHelpers.HashBlock(digest, MimeContext.l, 0, true, target);
+				CryptoHelpers.HashBlock(digest, MimeContext.EmptyBytes, 0, true, target);
 			}
 			catch (IOException ex)
 			{

@@ -1264,7 +1264,7 @@ namespace ODataProvider
 			}
 			catch (DirectoryException)
 			{
-				decoded.W(MimeContext.l);
+				decoded.W(MimeContext.EmptyBytes);
 			}
 
 			decoded.W(decoder.F());

@@ -977,7 +977,7 @@ namespace ODataProvider
                 skip = !setBody;
                 if (!skip)
                 {
-                    GN(MimeContext.l);
+                    GN(MimeContext.EmptyBytes);
                 }
                 try
                 {

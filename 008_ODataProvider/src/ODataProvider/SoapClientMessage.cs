@@ -380,7 +380,7 @@ namespace ODataProvider
 							}
 							break;
 						case 2:
-							this.GN(MimeContext.l);
+							this.GN(MimeContext.EmptyBytes);
 							this.xmlParser.FlushAndReset();
 							this.SetParamCount(0);
 							this.Gs(4);
@@ -405,7 +405,7 @@ namespace ODataProvider
 								}
 								throw sendError;
 							}
-							this.GN(MimeContext.l);
+							this.GN(MimeContext.EmptyBytes);
 							break;
 						case 5:
 							this.ReadResponse();
@@ -414,7 +414,7 @@ namespace ODataProvider
 					}
 					catch (DirectoryException ex)
 					{
-						this.GN(MimeContext.l);
+						this.GN(MimeContext.EmptyBytes);
 						this.N(ex);
 					}
 				}

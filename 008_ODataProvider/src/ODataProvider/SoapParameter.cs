@@ -22,7 +22,7 @@ namespace ODataProvider
 		public SoapParameter(string name, byte[] value, int length)
 		{
 			this.name = name;
-			this.value = ByteUtils.CopyRange(value ?? MimeContext.l, 0, length);
+			this.value = ByteUtils.CopyRange(value ?? MimeContext.EmptyBytes, 0, length);
 			this.attributes = "";
 		}
 
