@@ -42,9 +42,9 @@ namespace ODataProvider
 		/// <summary>The first text that is not empty, else the second.</summary>
 		public static string Coalesce(string first, string second) { return GD(first) ? second : first; }
 
-		public static string a(string text, int start) { return TextHelper.a(text, start); }
+		public static string a(string text, int start) { return TextHelper.Substring(text, start); }
 
-		public static string a(string text, int start, int end) { return TextHelper.a(text, start, end); }
+		public static string a(string text, int start, int end) { return TextHelper.Substring(text, start, end); }
 
 		/// <summary>The text as a whole number, or the default.</summary>
 		public static long sU(string text, long defaultValue) { long value; return long.TryParse(text, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : defaultValue; }
@@ -61,7 +61,7 @@ namespace ODataProvider
 
 	internal static partial class TextHelper
 	{
-		public static string substring(string text, int start, int end) { return a(text, start, end); }
+		public static string substring(string text, int start, int end) { return Substring(text, start, end); }
 	}
 
 	internal static partial class ByteEncoding

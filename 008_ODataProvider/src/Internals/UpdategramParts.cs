@@ -180,12 +180,6 @@ namespace ODataProvider
 		}
 	}
 
-	internal static partial class TextHelper
-	{
-		/// <summary>The part of the text from start on.</summary>
-		public static string a(string text, int start) { return text.Substring(start); }
-	}
-
 	/// <summary>Makes the statement of a query text on a connection (as a command's statement is made).</summary>
 	internal sealed class StatementBuilder2
 	{

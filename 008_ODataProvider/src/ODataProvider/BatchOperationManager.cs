@@ -34,7 +34,7 @@ namespace ODataProvider
             {
                 foreach (string str in a2)
                 {
-                    if (TextHelper.e(str, "NULL_VALUE"))
+                    if (TextHelper.EqualsIgnoreCase(str, "NULL_VALUE"))
                     {
                         this.handleNullValues = true;
                     }

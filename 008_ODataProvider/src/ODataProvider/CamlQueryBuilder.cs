@@ -20,7 +20,7 @@ namespace ODataProvider
         /// </summary>
         public string BuildViewQuery(string option, SqlQueryStatement statement, ColumnResolver columns, string version, bool useDefaults, bool includeCriteria)
         {
-            if (TextHelper.e(option, CamlQueryOption))
+            if (TextHelper.EqualsIgnoreCase(option, CamlQueryOption))
             {
                 // Without criteria the query keeps only the ID ordering, so the server still
                 // returns rows in a stable order while all filtering happens locally.
@@ -98,7 +98,7 @@ namespace ODataProvider
                 return "";
             }
 
-            if (TextHelper.e(option, SelectColumnsOption))
+            if (TextHelper.EqualsIgnoreCase(option, SelectColumnsOption))
             {
                 CamlStringBuilder builder = new CamlStringBuilder();
                 if (statement != null && statement.GetColumns() != null)
@@ -182,7 +182,7 @@ namespace ODataProvider
                     return null;
                 default:
                     string customOperator = criteria.GetCustomOp();
-                    if (!StringHelper.GD(customOperator) && TextHelper.e(customOperator, "BEGINSWITH"))
+                    if (!StringHelper.GD(customOperator) && TextHelper.EqualsIgnoreCase(customOperator, "BEGINSWITH"))
                     {
                         return "BeginsWith";
                     }

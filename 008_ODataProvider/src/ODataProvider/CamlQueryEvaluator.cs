@@ -119,7 +119,7 @@ namespace ODataProvider
             string tableName = select.GetTableName();
             foreach (string name in tableNames)
             {
-                if (TextHelper.e(tableName, name))
+                if (TextHelper.EqualsIgnoreCase(tableName, name))
                 {
                     return true;
                 }

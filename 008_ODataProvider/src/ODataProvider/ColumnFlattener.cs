@@ -219,7 +219,7 @@ namespace ODataProvider
 						while (str1.IndexOf('/') > - 1 && columns.ContainsKey(str2))
 						{
 							int num = str1.LastIndexOf('/');
-							str1 = TextHelper.a(str1, 0, num);
+							str1 = TextHelper.Substring(str1, 0, num);
 							str2 = SanitizePath(CurrentPath().Substring(num + 1), this.separator) + this.separator + name;
 							if (lowerCase)
 							{
@@ -575,37 +575,37 @@ namespace ODataProvider
 					{
 						if (lastIndexOf == 0)
 						{
-							str = TextHelper.a(path, 1);
+							str = TextHelper.Substring(path, 1);
 						}
 						else
 						{
 							int num = (path.LastIndexOf('@') + 1);
 							if (num > lastIndexOf)
 							{
-								str = TextHelper.a(path, num);
+								str = TextHelper.Substring(path, num);
 								return SanitizePath(str, this.separator);
 							}
 						}
 					}
 					else if (path.EndsWith("/*"))
 					{
-						str = TextHelper.a(path, 0, lastIndexOf);
+						str = TextHelper.Substring(path, 0, lastIndexOf);
 						lastIndexOf = str.LastIndexOf('/');
-						str = TextHelper.a(str, lastIndexOf + 1);
+						str = TextHelper.Substring(str, lastIndexOf + 1);
 					}
 					else
 					{
-						str = TextHelper.a(path, lastIndexOf + 1);
+						str = TextHelper.Substring(path, lastIndexOf + 1);
 					}
 				}
 				// A path deeper than the current node keeps the segments below it, minus the first
 				// segment.
 				if (lastIndexOf > nodeSlash && lastIndexOf != (path.Length - 1))
 				{
-					str = TextHelper.a(path, nodeSlash + 1);
+					str = TextHelper.Substring(path, nodeSlash + 1);
 					if (pathMode != PathModeWildcard || currentNode.GetName().Length > 1)
 					{
-						str = TextHelper.a(str, str.IndexOf('/') + 1);
+						str = TextHelper.Substring(str, str.IndexOf('/') + 1);
 					}
 				}
 			}

@@ -171,7 +171,7 @@ namespace ODataProvider
             {
                 // For example, with a limit of 8, "Description" with vowels removed becomes
                 // "Dscrptn" (7 characters) and is kept as it is.
-                text = TextHelper.a(text, 0, maximumLength);
+                text = TextHelper.Substring(text, 0, maximumLength);
             }
 
             flag = IsConflicting(cache, table, text);
@@ -228,7 +228,7 @@ namespace ODataProvider
                     flag = !sameName || !(text2.Length > text.Length);
                     if (!flag)
                     {
-                        var text3 = TextHelper.a(text2, 0, text.Length);
+                        var text3 = TextHelper.Substring(text2, 0, text.Length);
                         flag = !StringHelper.sN(text, text3);
                         if (!flag)
                         {
@@ -272,7 +272,7 @@ namespace ODataProvider
             // Drops the last character and tries numeric suffixes 0, 1, 2… while the number's
             // digits fit in the remaining length; once they no longer fit, it drops another
             // character and starts again.
-            var shortened = TextHelper.a(normalized, 0, normalized.Length - 1);
+            var shortened = TextHelper.Substring(normalized, 0, normalized.Length - 1);
             int available = maximumLength > 0 ? maximumLength - shortened.Length : int.MaxValue;
             int num = 0;
             while (true)

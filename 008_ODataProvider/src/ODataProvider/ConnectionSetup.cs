@@ -500,14 +500,14 @@ namespace ODataProvider {
         bool success = errorCodeText.Equals("0x00000000");
         // The "0x" prefix is stripped before the hex value is parsed.
         if (errorCodeText.IndexOf("0x") == 0) {
-          errorCodeText = TextHelper.a(errorCodeText, 2);
+          errorCodeText = TextHelper.Substring(errorCodeText, 2);
         }
         int errorCode = (int)ByteEncoding.XK(errorCodeText);
         string errorText = result.Dk("errortext");
         string errorDescription = errorText;
         // The method ID has the form "<id>,<command>", and the part before the first comma is the
         // item ID. For example, "5,Update" yields "5". With no comma, IndexOf returns -1.
-        string itemId = TextHelper.a(methodId, 0, methodId.IndexOf(","));
+        string itemId = TextHelper.Substring(methodId, 0, methodId.IndexOf(","));
         BuilderState resultRow = SessionFactory.CreateSession();
         resultRow.DB(true);
         EventQueue values = new EventQueue();
@@ -568,7 +568,7 @@ namespace ODataProvider {
       } else {
         int num = value.IndexOf(";#");
         if (num >= 0) {
-          value = TextHelper.a(value, 0, num + 2);
+          value = TextHelper.Substring(value, 0, num + 2);
         }
         result = value;
       }
@@ -582,7 +582,7 @@ namespace ODataProvider {
     protected internal static string GetLeafName(string path) {
       string result;
       if (path.Contains("/")) {
-        path = TextHelper.a(path, path.LastIndexOf('/') + 1, path.Length);
+        path = TextHelper.Substring(path, path.LastIndexOf('/') + 1, path.Length);
       }
       result = path;
       return result;
@@ -595,7 +595,7 @@ namespace ODataProvider {
     protected internal static string GetParentPath(string path) {
       string result;
       if (!StringHelper.GD(path) && path.Contains("/")) {
-        result = TextHelper.a(path, 0, path.LastIndexOf("/"));
+        result = TextHelper.Substring(path, 0, path.LastIndexOf("/"));
       } else {
         result = "";
       }

@@ -41,8 +41,8 @@ namespace ODataProvider
 
                 // One trailing slash is dropped so that the same site written with or without it
                 // compares equal below. For example, "sites/a/" becomes "sites/a".
-                source.q = source_base_path.EndsWith("/") ? TextHelper.a(source_base_path, 0, source_base_path.Length - 1) : source_base_path;
-                target.q = target_base_path.EndsWith("/") ? TextHelper.a(target_base_path, 0, target_base_path.Length - 1) : target_base_path;
+                source.q = source_base_path.EndsWith("/") ? TextHelper.Substring(source_base_path, 0, source_base_path.Length - 1) : source_base_path;
+                target.q = target_base_path.EndsWith("/") ? TextHelper.Substring(target_base_path, 0, target_base_path.Length - 1) : target_base_path;
 
                 batch.Js(source.q);
                 batch.s(source.I);

@@ -14,7 +14,7 @@ namespace ODataProvider
 			this.exact = exact;
 			this.text = text;
 			// Empty text stands for a condition that always holds, written as "1=1".
-			if (TextHelper.a(this.text))
+			if (TextHelper.IsNullOrEmpty(this.text))
 			{
 				this.text = "1=1";
 			}

@@ -50,7 +50,7 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
       string cookieValue = responseCookies.r(cookieName).ToString();
       int end = cookieValue.IndexOf(";");
       if (end > -1) {
-        cookieValue = TextHelper.a(cookieValue, 0, end);
+        cookieValue = TextHelper.Substring(cookieValue, 0, end);
       }
 
       if (!StringHelper.GD(cookies)) {

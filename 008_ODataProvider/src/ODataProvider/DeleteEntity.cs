@@ -60,10 +60,10 @@ namespace ODataProvider {
                 string tableName = table.GetTableName();
                 string tableHref = table.GetExtraInfo("other:TableHref");
                 string sourceTable = parser.GetDelete().GetSelect().GetTable().GetName();
-                string host = TextHelper.a(tableHref, tableHref.IndexOf("://") + 3);
+                string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
                 flag = host.IndexOf("/") > -1;
                 if (flag) {
-                    host = TextHelper.a(host, 0, host.IndexOf("/"));
+                    host = TextHelper.Substring(host, 0, host.IndexOf("/"));
                 }
 
                 StringDictionary<string, ColumnMetadata> columns = new StringDictionary<string, ColumnMetadata>();

@@ -134,8 +134,8 @@ if(!ar){
 						// A trailing '@' is treated as part of the path.
 						ar = ah.IndexOf('@') > -1 && ah.IndexOf('@') < ah.Length - 1;
 						if(ar){
-							al = TextHelper.a(ah, 0, ah.IndexOf('@'));
-							am = TextHelper.a(ah, ah.IndexOf('@') + 1);
+							al = TextHelper.Substring(ah, 0, ah.IndexOf('@'));
+							am = TextHelper.Substring(ah, ah.IndexOf('@') + 1);
 						}
 						ar = ak.CheckValue(al);
 						if(ar){
@@ -172,8 +172,8 @@ if(!ar){
 						string am = null;
 						ar = aj.IndexOf('@') > -1 && aj.IndexOf('@') < aj.Length - 1;
 						if(ar){
-							al = TextHelper.a(aj, 0, aj.IndexOf('@'));
-							am = TextHelper.a(aj, aj.IndexOf('@') + 1);
+							al = TextHelper.Substring(aj, 0, aj.IndexOf('@'));
+							am = TextHelper.Substring(aj, aj.IndexOf('@') + 1);
 						}
 						ar = ak.CheckValue(al);
 						if(ar){
@@ -297,7 +297,7 @@ private EventQueue ExpandPaths(EventQueue d, string g){
 				string aa = GetNamespaceAt(v);
 				ag = k || StringHelper.GD(x) || !aa.Equals(customNamespaceBase + x);
 				if(!ag){
-					ab = TextHelper.a(ab, ab.IndexOf(':') + 1);
+					ab = TextHelper.Substring(ab, ab.IndexOf(':') + 1);
 				}
 				ag = !ab.Equals(g);
 				if(!ag){
@@ -315,7 +315,7 @@ private EventQueue ExpandPaths(EventQueue d, string g){
 /// indexed paths.
 /// </summary>
 private EventQueue ResolvePaths(string d){
-	string[] g = TextHelper.G(d, "/");
+	string[] g = TextHelper.Split(d, "/");
 	EventQueue k = new EventQueue();
 	k.Add("/");
 	for(int n = 0; n < g.Length; n++){
@@ -361,7 +361,7 @@ public EventQueue ResolveChildPaths(string d, string g){
 					SetConfig("CustomNamespace=" + ad + ":" + customNamespaceBase + ad);
 				}
 				string af = GetPrefixAt(ac);
-				aj = StringHelper.GD(g) || TextHelper.e(g, af);
+				aj = StringHelper.GD(g) || TextHelper.EqualsIgnoreCase(g, af);
 				if(!aj){
 					continue;
 				}
@@ -397,14 +397,14 @@ public bool IsIndexedSegment(string d){
 	string k = d;
 	bool aj = !d.StartsWith("/") || !(d.Length > 1);
 	if(!aj){
-		k = TextHelper.a(d, d.LastIndexOf('/') + 1);
+		k = TextHelper.Substring(d, d.LastIndexOf('/') + 1);
 	}
 	int n = k.IndexOf('[');
 	aj = n > -1 && k.EndsWith("]") && k.Length > 2;
 	if(!aj){
 		return g;
 	}
-	string p = TextHelper.a(k, n + 1, k.Length - 1);
+	string p = TextHelper.Substring(k, n + 1, k.Length - 1);
 	bool q = true;
 	try {
 		int.Parse(p);
@@ -576,7 +576,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 	av = !(g.IndexOf('/') == -1);
 	if(!av){
 		int ad = g.IndexOf('@');
-		g = TextHelper.a(g, ad + 1);
+		g = TextHelper.Substring(g, ad + 1);
 		string[] ae = StringHelper.Uw(g, ':');
 		av = ae.Length > 1;
 		if(av){
@@ -645,13 +645,13 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 		}
 	}
 	else{
-		string aj = TextHelper.a(g, g.LastIndexOf('/') + 1);
+		string aj = TextHelper.Substring(g, g.LastIndexOf('/') + 1);
 		bool ak = true;
 		int ad = aj.IndexOf('@');
 		av = ad > -1;
 		if(av){
-			ac = TextHelper.a(aj, ad + 1);
-			v = TextHelper.a(v, 0, v.LastIndexOf('/'));
+			ac = TextHelper.Substring(aj, ad + 1);
+			v = TextHelper.Substring(v, 0, v.LastIndexOf('/'));
 			string[] ae = StringHelper.Uw(ac, ':');
 			av = ae.Length > 1;
 			if(av){
@@ -669,11 +669,11 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 		av = !d.EndsWith("/");
 		if(!av){
 			// This drops only the trailing "/".
-			d = TextHelper.a(d, 0, d.Length - 1);
+			d = TextHelper.Substring(d, 0, d.Length - 1);
 		}
 		av = !v.StartsWith("/");
 		if(!av){
-			v = TextHelper.a(v, 1);
+			v = TextHelper.Substring(v, 1);
 		}
 		string ao = d + "/" + v;
 		q = ResolvePaths(ao);
@@ -778,7 +778,7 @@ public bool UseDefaultOutput(){
 	return this.defaultOutputAll && (this.attributeNames == null || this.attributeNames.Length == 0);
 }
 private string TrimLeadingMarker(string d){
-	return d.StartsWith("@") || d.StartsWith("/") ? TextHelper.a(d, 1) : d;
+	return d.StartsWith("@") || d.StartsWith("/") ? TextHelper.Substring(d, 1) : d;
 }
 /// <summary>
 /// Strips namespace prefixes from each "_" part, so "a:b_c:d" becomes "b_d". A case-insensitive
@@ -804,7 +804,7 @@ public string MapAttributeName(CommandArguments d, string g){
 	KeyEnumerator aa = x.i();
 	while(aa.Dn()){
 		string ab = (string)aa.DS();
-		ad = g == null || ab == null || !g.ToLower().Equals(TextHelper.a(ab, 4).ToLower());
+		ad = g == null || ab == null || !g.ToLower().Equals(TextHelper.Substring(ab, 4).ToLower());
 		if(!ad){
 			k = (string)x.r(ab);
 			break;

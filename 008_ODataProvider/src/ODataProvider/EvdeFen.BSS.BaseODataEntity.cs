@@ -100,7 +100,7 @@ namespace ODataProvider {
             int queryStart = request.IndexOf('?');
             if (queryStart > 0){
                 bool encoded = request.IndexOf("&melmetro=true") > -1;
-                string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                 string[] pairs = StringHelper.Uw(query, '&');
                 for (int i = 0; i < pairs.Length; i++){
                     string[] pair = StringHelper.Uw(pairs[i], '=');
@@ -123,7 +123,7 @@ namespace ODataProvider {
         private void ParseResponseParameters(string request){
             int queryStart = request.IndexOf('?');
             if (queryStart > 0){
-                string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                 string[] pairs = StringHelper.jC(query, true, '&');
                 for (int i = 0; i < pairs.Length; i++){
                     string[] pair = StringHelper.jC(pairs[i], true, '=');
@@ -144,7 +144,7 @@ namespace ODataProvider {
             if (version.Equals("2.0")){
                 if (queryStart > 0){
                     bool encoded = request.IndexOf("&melmetro=true") > -1;
-                    string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                    string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                     string[] pairs = StringHelper.Uw(query, '&');
                     for (int i = 0; i < pairs.Length; i++){
                         string[] pair = StringHelper.Uw(pairs[i], '=');

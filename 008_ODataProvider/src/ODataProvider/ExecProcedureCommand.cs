@@ -28,7 +28,7 @@ namespace ODataProvider
                 string columnName = current.GetColumnName();
                 if (columnName.StartsWith("@"))
                 {
-                    columnName = TextHelper.a(columnName, 1);
+                    columnName = TextHelper.Substring(columnName, 1);
                 }
                 if (current.IsValueParameter())
                 {

@@ -45,7 +45,7 @@ namespace ODataProvider{
 			bool flag = StringHelper.z(a, "/", false);
 			if (flag)
 			{
-				result = TextHelper.a(a, 0, a.Length - 1);
+				result = TextHelper.Substring(a, 0, a.Length - 1);
 			}
 			else
 			{

@@ -119,8 +119,8 @@ namespace ODataProvider
                 if (typeName.StartsWith("Collection("))
                 {
                     isCollection = true;
-                    typeName = ODataProvider.TextHelper.a(typeName, 11);
-                    typeName = ODataProvider.TextHelper.a(typeName, 0, typeName.Length - 1);
+                    typeName = ODataProvider.TextHelper.Substring(typeName, 11);
+                    typeName = ODataProvider.TextHelper.Substring(typeName, 0, typeName.Length - 1);
                     if (!((typeName.StartsWith("Edm.") || isBound) && (!isBound || !(index > 0))))
                         return false;
                 }
@@ -273,7 +273,7 @@ namespace ODataProvider
                 {
                     odataType = odataType.Replace(schema.ServiceVersion, schema.Namespace);
                 }
-                ODataProvider.FunctionProcedureWriter.AddParameterModel(TextHelper.a(prefix, 0, prefix.Length - 1), names, models, isCollection, isFirstBound, "Edm.String", TextHelper.a(prefix, 0, prefix.Length - 1), complex, parameter.Name, odataType, true);
+                ODataProvider.FunctionProcedureWriter.AddParameterModel(TextHelper.Substring(prefix, 0, prefix.Length - 1), names, models, isCollection, isFirstBound, "Edm.String", TextHelper.Substring(prefix, 0, prefix.Length - 1), complex, parameter.Name, odataType, true);
                 found = true;
             }
             else
@@ -394,7 +394,7 @@ namespace ODataProvider
 
             if (typeName.StartsWith("Collection(") && ODataProvider.StringHelper.GD(columnName))
             {
-                typeName = ODataProvider.TextHelper.a(typeName, 11, typeName.Length - 1);
+                typeName = ODataProvider.TextHelper.Substring(typeName, 11, typeName.Length - 1);
                 isCollection = true;
             }
 
@@ -481,7 +481,7 @@ namespace ODataProvider
 	            if (isCollection && jprop.Name.StartsWith("Collection(") && jprop.Name.StartsWith("Collection(Edm.") == false)
                 {
                     string collectionname = jprop.Name;
-                    collectionname = ODataProvider.TextHelper.a(collectionname, 11, collectionname.Length - 1);
+                    collectionname = ODataProvider.TextHelper.Substring(collectionname, 11, collectionname.Length - 1);
                     ODataProvider.FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, collectionname, (!ODataProvider.StringHelper.GD(prefix) ? prefix + "." : "") + jprop.SortKey, isCollectionResult, false);
 	            }
 	            else

@@ -48,14 +48,14 @@ namespace ODataProvider
             }
             oauth.SetParameters(extraParameters);
             string style = oauth.GetGrantType();
-            if (TextHelper.e(style, "client") && StringHelper.GD(oauth.GetUser()) && StringHelper.GD(oauth.GetOtherOptions()))
+            if (TextHelper.EqualsIgnoreCase(style, "client") && StringHelper.GD(oauth.GetUser()) && StringHelper.GD(oauth.GetOtherOptions()))
             {
                 oauth.SetOtherOptions("useBasicAuthToGetToken");
             }
 
             string authmode = StringHelper.sB(args.DL("AuthMode"), "Web").ToUpper();
 
-            if (authmode.Equals("APP") && !(TextHelper.e(style, "client")))
+            if (authmode.Equals("APP") && !(TextHelper.EqualsIgnoreCase(style, "client")))
             {
                 if (HasHttpContext())
                 {
@@ -81,11 +81,11 @@ namespace ODataProvider
             while (resultKeys.Dn())
             {
                 string name = (string)resultKeys.DS();                
-                if (TextHelper.e(name, "expires_in"))
+                if (TextHelper.EqualsIgnoreCase(name, "expires_in"))
                 {
                     args.LD("ExpiresIn",(string)oauth.GetParameters().r(name));
                 }
-                else if (TextHelper.e(name, "refresh_token"))
+                else if (TextHelper.EqualsIgnoreCase(name, "refresh_token"))
                 {
                     args.LD("OAuthRefreshToken", (string)oauth.GetParameters().r(name));
                 }

@@ -65,7 +65,7 @@ namespace ODataProvider
                     String key = (String)keySet.DS();
                     if (key.IndexOf(':') > 0)
                     {
-                        key = TextHelper.a(key, key.IndexOf(':') + 1);
+                        key = TextHelper.Substring(key, key.IndexOf(':') + 1);
                     }
                     args.LD("OAuthParam:" + key, (String)oauth.GetParameters().r(key));
                 }

@@ -17,7 +17,7 @@ internal class HttpRequestHelper {
 		ValueList<string> sensitiveParams=null;
 		if(url.LastIndexOf('/')>9)
 		{
-		url=TextHelper.a(url,0,TextHelper.a(url,9).IndexOf('/')+9);
+		url=TextHelper.Substring(url,0,TextHelper.Substring(url,9).IndexOf('/')+9);
 		}
 		request.qd("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
 		request.qb(StringHelper.bW(user));
@@ -420,7 +420,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		try
 		{
-		handler.AddFormFieldBytes(name,StringHelper.V(new FileSource(TextHelper.a(value,"file:///".Length))));
+		handler.AddFormFieldBytes(name,StringHelper.V(new FileSource(TextHelper.Substring(value,"file:///".Length))));
 		}
 		catch(System.Exception)
 		{
@@ -463,7 +463,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		if(StringHelper.GD(contentType))
 		{
-		contentType=GetContentType(TextHelper.a(postData,7));
+		contentType=GetContentType(TextHelper.Substring(postData,7));
 		}
 		body.vQ(postData);
 		}

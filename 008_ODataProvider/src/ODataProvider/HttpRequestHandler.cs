@@ -197,7 +197,7 @@ namespace ODataProvider {
       postData = data;
       if (!StringHelper.GD(data) && data.StartsWith("file://")) {
           try {
-            SetRequestBodyBytes(StringHelper.V(new FileSource(TextHelper.a(data, "file://".Length))));
+            SetRequestBodyBytes(StringHelper.V(new FileSource(TextHelper.Substring(data, "file://".Length))));
           }
           catch (Exception ex) {
               throw new ClientException(ex);
@@ -642,7 +642,7 @@ namespace ODataProvider {
 
             // Uploads are replayed as POST with the multipart body built in advance, so request
             // validation compares the same bytes a live upload would send.
-            if (TextHelper.e(method, "upload")) {
+            if (TextHelper.EqualsIgnoreCase(method, "upload")) {
               method = "POST";
               SetRequestBodyBytes(BuildUploadBody());
             }
@@ -722,7 +722,7 @@ namespace ODataProvider {
 
             // The trailing CRLF of the last header is cut off so the connection does not receive
             // an empty final line.
-            connection.R(TextHelper.a(headerText, 0, headerText.Length - 2));
+            connection.R(TextHelper.Substring(headerText, 0, headerText.Length - 2));
         } else {
           connection.R("");
         }
@@ -749,11 +749,11 @@ namespace ODataProvider {
             if (!StringHelper.GD(request.ML())) connection.o(request.ML());
             connection.t("GET");
             connection.xw(body);
-        } else if (TextHelper.e(method, "post")) {
+        } else if (TextHelper.EqualsIgnoreCase(method, "post")) {
             string bodyType = StringHelper.sB(request.T(), "URL");
             // The "querystring" body type sends the form fields in the URL with GET instead of
             // POSTing them.
-            if (TextHelper.e(bodyType, "querystring")) {
+            if (TextHelper.EqualsIgnoreCase(bodyType, "querystring")) {
                 connection.xD(request.eY() + "?" + EncodeFormFields(formFields));
                 connection.t("GET");
             } else {
@@ -763,7 +763,7 @@ namespace ODataProvider {
                 connection.t("POST");
                 connection.xw(body);
             }
-        } else if (TextHelper.e(method, "upload")) {
+        } else if (TextHelper.EqualsIgnoreCase(method, "upload")) {
             body = BuildUploadBody();
             connection.t("POST");
             connection.xw(body);
@@ -771,16 +771,16 @@ namespace ODataProvider {
 
                        // make the request
                        try {
-                          if (TextHelper.e(method, "get")) {
+                          if (TextHelper.EqualsIgnoreCase(method, "get")) {
                              connection.xt(connection.f());
                           }
-                          else if (TextHelper.e(method, "head")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "head")) {
                              connection.xk(connection.f());
                           }
-                          else if (TextHelper.e(method, "put")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "put")) {
                              connection.xo(connection.f());
                           }
-                          else if (TextHelper.e(method, "delete")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "delete")) {
                             // If no body and no postdata then we go the GET route so we can properly retrieve the response.
                              if (body == null || body.Length == 0) {
                                connection.xf(connection.f());
@@ -916,7 +916,7 @@ namespace ODataProvider {
                       foreach (String field in fields) {
                           if (field.ToLower().StartsWith("nextdata=")) {
                               // Set lines to the new location
-                              lineIndex = StringHelper.GR(TextHelper.a(field, 9)) - 1;
+                              lineIndex = StringHelper.GR(TextHelper.Substring(field, 9)) - 1;
                               jumps++;
                               break;
                           }
@@ -1037,7 +1037,7 @@ namespace ODataProvider {
               // entries are removed first.
               if ((expectedUrl.IndexOf('?') > 0) && (expectedUrl.Length > expectedUrl.IndexOf('?')))
               {
-                  string query = TextHelper.a( expectedUrl, (expectedUrl.IndexOf('?') + 1));
+                  string query = TextHelper.Substring( expectedUrl, (expectedUrl.IndexOf('?') + 1));
                   expectedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < expectedParams.r(); i++) {
                      if (!StringHelper.GD(expectedParams.K(i))) {
@@ -1048,12 +1048,12 @@ namespace ODataProvider {
                        expectedParams.q(i);
                      }
                   }
-                  expectedBase = TextHelper.a( expectedUrl, 0, expectedUrl.IndexOf('?'));
+                  expectedBase = TextHelper.Substring( expectedUrl, 0, expectedUrl.IndexOf('?'));
               }
 
               if ((submittedBase.IndexOf('?') > 0) && (submittedBase.Length > submittedBase.IndexOf('?')))
               {
-                  string query = TextHelper.a( submittedBase, (submittedBase.IndexOf('?') + 1));
+                  string query = TextHelper.Substring( submittedBase, (submittedBase.IndexOf('?') + 1));
                   submittedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < submittedParams.r(); i++) {
                      if (!StringHelper.GD(submittedParams.K(i))) {
@@ -1064,7 +1064,7 @@ namespace ODataProvider {
                        submittedParams.q(i);
                      }
                   }
-                  submittedBase = TextHelper.a( submittedBase, 0, submittedBase.IndexOf('?'));
+                  submittedBase = TextHelper.Substring( submittedBase, 0, submittedBase.IndexOf('?'));
               }
               if (!StringHelper.GN(submittedBase).Equals(StringHelper.GN(expectedBase ))) {
                   throw new ClientException("The submitted url does not match the expected url.\r\nSubmitted " +
@@ -1099,7 +1099,7 @@ namespace ODataProvider {
           }
 
           if (!StringHelper.GD(expectedMethod)) {
-              if (!TextHelper.e(expectedMethod, method)) {
+              if (!TextHelper.EqualsIgnoreCase(expectedMethod, method)) {
                   throw new ClientException("The submitted method does not match the expected method. " +
                              "Submitted " + method + ". Expected " + expectedMethod + ".\r\nLines: " +
                              requestLinesStart + "-" + responseLinesStart
@@ -1128,8 +1128,8 @@ namespace ODataProvider {
                           }
                       }
                       else {
-                          string name = TextHelper.a(line, 0, line.IndexOf(":"));
-                          string value = TextHelper.a(line, (line.IndexOf(":") + 1)).Trim();
+                          string name = TextHelper.Substring(line, 0, line.IndexOf(":"));
+                          string value = TextHelper.Substring(line, (line.IndexOf(":") + 1)).Trim();
                           if (sentHeaders.ContainsKey(name)) {
                              if (!sentHeaders.e(name).Equals(value)) {
                                  throw new ClientException("The request header (" + name +
@@ -1176,12 +1176,12 @@ namespace ODataProvider {
                   for (int i = responseHeadersStart - 1; i < responseHeadersEnd; i++) {
                       string line = lines[i];
                       try {
-                          string name = TextHelper.a(line, 0, line.IndexOf(": "));
-                          string value = TextHelper.a( line, line.IndexOf(": ") + 2);
+                          string name = TextHelper.Substring(line, 0, line.IndexOf(": "));
+                          string value = TextHelper.Substring( line, line.IndexOf(": ") + 2);
                           if (StringHelper.sN(name, "Set-Cookie")) {
                               int eq = value.IndexOf("=");
-                              string cookieName = TextHelper.a(value, 0, eq);
-                              connection.x(cookieName, TextHelper.a(value, eq + 1), null, null, null, false);
+                              string cookieName = TextHelper.Substring(value, 0, eq);
+                              connection.x(cookieName, TextHelper.Substring(value, eq + 1), null, null, null, false);
                           }
                           connection.E(name.ToLower(), value);
                       } catch (Exception) {
@@ -2544,7 +2544,7 @@ namespace ODataProvider {
 
     void HandleAuthentication(int level, string message, string kind) {
       if (!StringHelper.GD(request.MY())) {
-        if (kind != null && TextHelper.e(kind, "Kerberos")) {
+        if (kind != null && TextHelper.EqualsIgnoreCase(kind, "Kerberos")) {
           if (!StringHelper.GD(connectionId)) {
             Logger.V(request.MY()).a(ToLoggerLogLevel(level), "[Connection: {0}]\t{1}", connectionId, message);
           } else {

@@ -30,8 +30,8 @@ namespace ODataProvider {
             if (!StringHelper.GD(requiredAttribute))
             {
                 // Splits "Name: value" at the first colon, so the value may itself contain colons.
-                requiredHeader = TextHelper.a(requiredAttribute, 0, requiredAttribute.IndexOf(':'));
-                requiredValue = TextHelper.a(requiredAttribute, requiredAttribute.IndexOf(':') + 1).Trim();
+                requiredHeader = TextHelper.Substring(requiredAttribute, 0, requiredAttribute.IndexOf(':'));
+                requiredValue = TextHelper.Substring(requiredAttribute, requiredAttribute.IndexOf(':') + 1).Trim();
                 headerFound = false;
             }
         }
@@ -59,7 +59,7 @@ namespace ODataProvider {
 
         public void OnHeader(String key, String value)
         {
-            if (TextHelper.e(key, "Content-Type"))
+            if (TextHelper.EqualsIgnoreCase(key, "Content-Type"))
             {
                 value = value.ToLower();
                 // Greater than zero, not -1, so a value beginning with "charset=" is ignored and
@@ -68,14 +68,14 @@ namespace ODataProvider {
                 {
                     // Lowercased and cut at the first space or semicolon; "text/xml;
                     // charset=UTF-8; x" gives "utf-8".
-                    charset = TextHelper.a(value, value.IndexOf("charset=") + 8);
+                    charset = TextHelper.Substring(value, value.IndexOf("charset=") + 8);
                     if (charset.IndexOf(' ') > 0)
                     {
-                        charset = TextHelper.a(charset, 0, charset.IndexOf(' '));
+                        charset = TextHelper.Substring(charset, 0, charset.IndexOf(' '));
                     }
                     if (charset.IndexOf(';') > 0)
                     {
-                        charset = TextHelper.a(charset, 0, charset.IndexOf(';'));
+                        charset = TextHelper.Substring(charset, 0, charset.IndexOf(';'));
                     }
                 }
                 // The charset is passed on even when the header names none, so the sink gets the
@@ -83,8 +83,8 @@ namespace ODataProvider {
                 contentSink.tn(charset);
                 contentSink.tf(value);
             }
-            else if (TextHelper.e(key, "OData-Version") ||
-                TextHelper.e(key, "DataServiceVersion"))
+            else if (TextHelper.EqualsIgnoreCase(key, "OData-Version") ||
+                TextHelper.EqualsIgnoreCase(key, "DataServiceVersion"))
             {
                 try
                 {

@@ -35,10 +35,10 @@ namespace ODataProvider {
             // A "batch_tablehref" value in the request data is used in preference to the table's
             // own href as the POST target.
             string tableHref = StringHelper.sB(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
-            string host = TextHelper.a(tableHref, tableHref.IndexOf("://") + 3);
+            string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
             flag = host.IndexOf("/") > -1;
             if (flag) {
-                host = TextHelper.a(host, 0, host.IndexOf("/"));
+                host = TextHelper.Substring(host, 0, host.IndexOf("/"));
             }
             double version = this.GetODataVersionNumber();
             string contentType = this.GetContentType(table);

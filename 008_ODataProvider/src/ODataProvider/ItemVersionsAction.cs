@@ -169,7 +169,7 @@ namespace ODataProvider
 
             if (start >= 0 && end >= 0 && start < end)
             {
-                return TextHelper.a(typeName, start + 1, end);
+                return TextHelper.Substring(typeName, start + 1, end);
             }
 
             return typeName;
@@ -184,7 +184,7 @@ namespace ODataProvider
             // caller's column names.
             if (key.StartsWith("OData_"))
             {
-                key = TextHelper.a(key, "OData_".Length, key.Length);
+                key = TextHelper.Substring(key, "OData_".Length, key.Length);
             }
             key = StringHelper.GO("sps:" + key);
 

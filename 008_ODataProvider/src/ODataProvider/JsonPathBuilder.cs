@@ -31,7 +31,7 @@ namespace ODataProvider {
 				if (path.Length == 1) {
 					return path;
 				}
-				path = TextHelper.a(path, 0, path.Length - 1);
+				path = TextHelper.Substring(path, 0, path.Length - 1);
 			}
 			// Drops every "[0]", not only the first one, so "/a[0]/b[0]" turns into "/a/b".
 			if (removeFirstIndex) {
@@ -50,11 +50,11 @@ namespace ODataProvider {
 					if (i == parts.Length - 1 && parts[i].IndexOf('[') > 0) {
 						int bracket = parts[i].IndexOf('[');
 						colon = part.IndexOf(':', 0, bracket);
-						path = path + "/" + TextHelper.a(part, colon + 1, bracket);
-						string predicate = StringHelper.jn(TextHelper.a(part, bracket), "\\s+|&quot;", "");
+						path = path + "/" + TextHelper.Substring(part, colon + 1, bracket);
+						string predicate = StringHelper.jn(TextHelper.Substring(part, bracket), "\\s+|&quot;", "");
 						path += predicate;
 					} else {
-						path = path + "/" + TextHelper.a(part, colon + 1, part.Length);
+						path = path + "/" + TextHelper.Substring(part, colon + 1, part.Length);
 					}
 				}
 			}

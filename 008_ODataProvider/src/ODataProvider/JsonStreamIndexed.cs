@@ -16,8 +16,8 @@ namespace ODataProvider {
                     string path;
                     int at = key.IndexOf('@');
                     if (at > 0) {
-                        path = TextHelper.a(key, at);
-                        key = TextHelper.a(key, 0, at);
+                        path = TextHelper.Substring(key, at);
+                        key = TextHelper.Substring(key, 0, at);
                     } else {
                         path = "";
                     }
@@ -37,7 +37,7 @@ namespace ODataProvider {
                             // A trailing "[0]" is dropped from the target, so "a/b[0]" maps "a/b"
                             // to "a/b".
                             if (key.EndsWith("[0]")) {
-                                key = TextHelper.a(key, 0, key.Length - 3);
+                                key = TextHelper.Substring(key, 0, key.Length - 3);
                             }
                             I.O(replace + path, key + path);
                         }
@@ -181,7 +181,7 @@ namespace ODataProvider {
                 }
             }
             if (G) {
-                string replace = TextHelper.a(key, 0, key.LastIndexOf('@')) + "[" + pathStack.xp() + "]@" + name;
+                string replace = TextHelper.Substring(key, 0, key.LastIndexOf('@')) + "[" + pathStack.xp() + "]@" + name;
                 if (pathMap.ContainsKey(replace)) {
                     outputBuffer.k(replace, (string)pathMap.r(replace), value);
                 }

@@ -110,11 +110,11 @@ internal class JwtBuilder {
 	internal string CloseObject(CamlStringBuilder builder)
 	{
 		string json;
-		if(TextHelper.b(builder,builder.X()-1).Equals(","))
+		if(TextHelper.Substring(builder,builder.X()-1).Equals(","))
 		{
 		builder.a(builder.X()-1,builder.X());
 		}
-		if(!TextHelper.b(builder,builder.X()-1).Equals("}"))
+		if(!TextHelper.Substring(builder,builder.X()-1).Equals("}"))
 		{
 		builder.vQ("}");
 		}

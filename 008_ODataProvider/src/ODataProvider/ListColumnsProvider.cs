@@ -379,7 +379,7 @@ namespace ODataProvider
             bool d = false;
             for (int e = 0; e < ReservedDisplayNames.Length; e++)
             {
-                d |= TextHelper.e(c, ReservedDisplayNames[e]);
+                d |= TextHelper.EqualsIgnoreCase(c, ReservedDisplayNames[e]);
             }
             return d;
         }
@@ -389,7 +389,7 @@ namespace ODataProvider
             bool e = false;
             for (int i = 0; i < ReservedDisplayNames.Length; i++)
             {
-                e |= TextHelper.e(c, ReservedDisplayNames[i]) && TextHelper.e(d, ReservedInternalNames[i]);
+                e |= TextHelper.EqualsIgnoreCase(c, ReservedDisplayNames[i]) && TextHelper.EqualsIgnoreCase(d, ReservedInternalNames[i]);
             }
             return e;
         }

@@ -83,12 +83,12 @@ namespace ODataProvider
                 if (colon == -1)
                 {
                     return slash == -1
-                            ? TextHelper.a(url, schemeEnd + 2)
-                            : TextHelper.a(url, schemeEnd + 2, slash);
+                            ? TextHelper.Substring(url, schemeEnd + 2)
+                            : TextHelper.Substring(url, schemeEnd + 2, slash);
                 }
                 else
                 {
-                    return TextHelper.a(url, schemeEnd + 2, slash != -1 && slash < colon ? slash : colon);
+                    return TextHelper.Substring(url, schemeEnd + 2, slash != -1 && slash < colon ? slash : colon);
                 }
             }
 
@@ -136,7 +136,7 @@ namespace ODataProvider
 
             if (!StringHelper.GD(authenticateHeader))
             {
-                string[] parts = TextHelper.G(authenticateHeader, ",");
+                string[] parts = TextHelper.Split(authenticateHeader, ",");
 
                 if (parts != null && parts.Length > 0)
                 {
@@ -147,10 +147,10 @@ namespace ODataProvider
                         // 13-character prefix is cut off and surrounding quotes are removed.
                         if (part.StartsWith("Bearer realm="))
                         {
-                            realm = TextHelper.a(part, 13);
+                            realm = TextHelper.Substring(part, 13);
                             if (realm.StartsWith("\""))
                             {
-                                realm = TextHelper.a(realm, 1, realm.Length - 1);
+                                realm = TextHelper.Substring(realm, 1, realm.Length - 1);
                             }
                         }
                     }

@@ -80,15 +80,15 @@ namespace ODataProvider{
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("authscheme"))) {
 				string authScheme = connection.GetConnectionProperty("authscheme");
-				if (TextHelper.e(authScheme, "SHAREPOINTONLINE")) {
+				if (TextHelper.EqualsIgnoreCase(authScheme, "SHAREPOINTONLINE")) {
 					state.AI("authscheme", "NONE");
 					useSharePointOnline = true;
 				}
-				else if (TextHelper.e(authScheme, "SAPBUSINESSONE")) {
+				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBUSINESSONE")) {
 					state.AI("authscheme", "NONE");
 					useSapBusinessOne = true;
 				}
-				else if (TextHelper.e(authScheme, "SAPBIPLATFORM")) {
+				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBIPLATFORM")) {
 					state.AI("authscheme", "NONE");
 					useSapBiPlatform = true;
 				}
@@ -149,8 +149,8 @@ namespace ODataProvider{
 						throw LocalizedMessages.CreateError("Connection", "Invalid parameter. Use the syntax paramname=value.");
 					}
 					string param = oauthParams[i];
-					string pname = TextHelper.a(param, 0, oauthParams[i].IndexOf("="));
-					string pvalue = TextHelper.a(param, oauthParams[i].IndexOf("=") + 1, oauthParams[i].Length);
+					string pname = TextHelper.Substring(param, 0, oauthParams[i].IndexOf("="));
+					string pvalue = TextHelper.Substring(param, oauthParams[i].IndexOf("=") + 1, oauthParams[i].Length);
 					state.AI("OAuthParam:" + pname, pvalue);
 				}
 			}
@@ -184,7 +184,7 @@ namespace ODataProvider{
 			if (useSharePointOnline) {
 				string cookie = GetSharePointOnlineCookie(connection.GetConnectionProperty("User") == null ? "" : connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password") == null ? "" : connection.GetConnectionProperty("Password"), url, connection, state);
 				if (!StringHelper.GD(cookie) && cookie.IndexOf('=') > -1) {
-					ColumnProvider.m(state, TextHelper.a(cookie, 0, cookie.IndexOf('=')), TextHelper.a(cookie, cookie.IndexOf('=') + 1));
+					ColumnProvider.m(state, TextHelper.Substring(cookie, 0, cookie.IndexOf('=')), TextHelper.Substring(cookie, cookie.IndexOf('=') + 1));
 					state.AI("usesponlineauth", "true");
 				}
 			}
@@ -249,8 +249,8 @@ namespace ODataProvider{
 				if (results != null && results.Length > 0) {
 					content = results[0].Dk("content");
 					if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"auth\"") > -1) {
-						authType = TextHelper.a(content, content.IndexOf("<attr name=\"auth\""));
-						authType = TextHelper.a(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
+						authType = TextHelper.Substring(content, content.IndexOf("<attr name=\"auth\""));
+						authType = TextHelper.Substring(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
 					}
 				}
 
@@ -265,8 +265,8 @@ namespace ODataProvider{
 					if (results != null && results.Length > 0) {
 						content = results[0].Dk("content");
 						if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
-							string token = TextHelper.a(content, content.IndexOf("<attr name=\"LogonToken\""));
-							token = TextHelper.a(token, token.IndexOf(">") + 1, token.IndexOf("</"));
+							string token = TextHelper.Substring(content, content.IndexOf("<attr name=\"LogonToken\""));
+							token = TextHelper.Substring(token, token.IndexOf(">") + 1, token.IndexOf("</"));
 							connection.SetConnectionProperty("_persist_sapbotoken", token);
 						}
 					}

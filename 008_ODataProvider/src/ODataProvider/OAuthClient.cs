@@ -446,8 +446,8 @@ internal class OAuthClient
                 }
                 else
                 {
-                    firstName = TextHelper.a(first, 0, firstEquals);
-                    firstValue = TextHelper.a(first, firstEquals + 1);
+                    firstName = TextHelper.Substring(first, 0, firstEquals);
+                    firstValue = TextHelper.Substring(first, firstEquals + 1);
                 }
 
                 int secondEquals = second.IndexOf('=');
@@ -461,8 +461,8 @@ internal class OAuthClient
                 }
                 else
                 {
-                    secondName = TextHelper.a(second, 0, secondEquals);
-                    secondValue = TextHelper.a(second, secondEquals + 1);
+                    secondName = TextHelper.Substring(second, 0, secondEquals);
+                    secondValue = TextHelper.Substring(second, secondEquals + 1);
                 }
 
                 // The rewrite happens before any swap, so the normalized text is what moves.
@@ -536,7 +536,7 @@ internal class OAuthClient
         }
 
         index = index + 3;
-        string scheme = TextHelper.a(url, 0, index).ToLower();
+        string scheme = TextHelper.Substring(url, 0, index).ToLower();
         // Only http and https may be signed; any other scheme is rejected before anything is
         // encoded.
         skip = scheme.Equals("http://") || scheme.Equals("https://");
@@ -546,7 +546,7 @@ internal class OAuthClient
         }
 
         builder.vQ(Encode(scheme, oauthVersion));
-        url = TextHelper.a(url, index);
+        url = TextHelper.Substring(url, index);
         // The host ends at the first '/', or failing that at the first '?', or else at the end of
         // the string.
         index = url.IndexOf('/');
@@ -562,14 +562,14 @@ internal class OAuthClient
             index = url.Length;
         }
 
-        string host = TextHelper.a(url, 0, index).ToLower();
+        string host = TextHelper.Substring(url, 0, index).ToLower();
         skip = host.Length > 0;
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "Invalid URL.", new object[0]);
         }
 
-        url = index < url.Length ? TextHelper.a(url, index) : "";
+        url = index < url.Length ? TextHelper.Substring(url, index) : "";
         index = host.IndexOf(':');
         // A colon at position 0 is not taken as a port separator, so only a real "host:port" is
         // checked.
@@ -578,10 +578,10 @@ internal class OAuthClient
         {
             // The default port is dropped (80 for http, 443 for https) so that "host:443" and
             // "host" sign the same; any other port is kept.
-            skip = (!scheme.Equals("http://") || !TextHelper.a(host, index + 1).Equals("80")) && (!scheme.Equals("https://") || !TextHelper.a(host, index + 1).Equals("443"));
+            skip = (!scheme.Equals("http://") || !TextHelper.Substring(host, index + 1).Equals("80")) && (!scheme.Equals("https://") || !TextHelper.Substring(host, index + 1).Equals("443"));
             if (!skip)
             {
-                host = TextHelper.a(host, 0, index);
+                host = TextHelper.Substring(host, 0, index);
             }
         }
 
@@ -598,8 +598,8 @@ internal class OAuthClient
             }
             else
             {
-                builder.vQ(Encode(TextHelper.a(url, 0, index), oauthVersion));
-                query = TextHelper.a(url, index + 1);
+                builder.vQ(Encode(TextHelper.Substring(url, 0, index), oauthVersion));
+                query = TextHelper.Substring(url, index + 1);
             }
         }
 
@@ -824,7 +824,7 @@ internal class OAuthClient
             index++;
         }
 
-        string result = TextHelper.b(header, 0, header.X() - 1);
+        string result = TextHelper.Substring(header, 0, header.X() - 1);
         return result;
     }
 
@@ -956,8 +956,8 @@ internal class OAuthClient
                     skip = field.IndexOf('=') <= 0 || !(field.IndexOf('=') < field.Length - 1);
                     if (!skip)
                     {
-                        string name = TextHelper.a(field, 0, field.IndexOf('='));
-                        string value = TextHelper.a(field, field.IndexOf('=') + 1);
+                        string name = TextHelper.Substring(field, 0, field.IndexOf('='));
+                        string value = TextHelper.Substring(field, field.IndexOf('=') + 1);
                         pair.Add((object)name);
                         pair.Add((object)value);
                     }
@@ -1316,7 +1316,7 @@ internal class OAuthClient
                 skip = body.X() <= 0;
                 if (!skip)
                 {
-                    handler.SetRequestBody(TextHelper.b(body, 0, body.X() - 1));
+                    handler.SetRequestBody(TextHelper.Substring(body, 0, body.X() - 1));
                 }
                 else
                 {

@@ -88,8 +88,8 @@ namespace ODataProvider
 						}
 
 						string pair = pairs[index];
-						string name = TextHelper.a(pair, 0, pairs[index].IndexOf("="));
-						string value = TextHelper.a(pair, pairs[index].IndexOf("=") + 1, pairs[index].Length);
+						string name = TextHelper.Substring(pair, 0, pairs[index].IndexOf("="));
+						string value = TextHelper.Substring(pair, pairs[index].IndexOf("=") + 1, pairs[index].Length);
 						if (StringHelper.GD(settings.Dk("OAuthParam:" + name)))
 						{
 							settings.AI("OAuthParam:" + name, value);
@@ -106,7 +106,7 @@ namespace ODataProvider
 					settings.AI("GrantType", grantType);
 				}
 
-				if (!(StringHelper.GD(grantType)) && TextHelper.e(grantType, "PASSWORD"))
+				if (!(StringHelper.GD(grantType)) && TextHelper.EqualsIgnoreCase(grantType, "PASSWORD"))
 				{
 					if (StringHelper.GD(settings.Dk("user")) && !(StringHelper.GD(connection.Dk("User"))))
 					{

@@ -239,7 +239,7 @@ namespace ODataProvider
 			else if ((odataProperty.InternalDataType.StartsWith("Collection(") || odataProperty.InternalDataType.StartsWith("#Collection(")))
 			{
 				string elementType = odataProperty.InternalDataType;
-				elementType = TextHelper.a(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
+				elementType = TextHelper.Substring(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
 
 				ColumnMetadata odataArrayProperty = new ColumnMetadata();
 				odataArrayProperty.InternalDataType = elementType;
@@ -301,7 +301,7 @@ namespace ODataProvider
 			else if ((odataProperty.InternalDataType.StartsWith("Collection(") || odataProperty.InternalDataType.StartsWith("#Collection(")))
 			{
 				string elementType = odataProperty.InternalDataType;
-				elementType = TextHelper.a(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
+				elementType = TextHelper.Substring(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
 
 				ColumnMetadata odataArrayProperty = new ColumnMetadata();
 				odataArrayProperty.InternalDataType = elementType;
@@ -359,7 +359,7 @@ namespace ODataProvider
 		public static string FormatLiteralCore(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue, bool isKey)
 		{
 			type = type.ToLower();
-			if (type.IndexOf("edm.") > 0) type = TextHelper.a(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = TextHelper.Substring(type, type.IndexOf("edm."));
 			if ((type.Equals("edm.datetime") || type.Equals("edm.date") || type.Equals("edm.datetimeoffset")) && !StringHelper.GD(value) && value.Length <= 10 && value.IndexOf(':') == -1)
 				isKey = true;
 
@@ -461,20 +461,20 @@ namespace ODataProvider
 		public static string ParseLiteral(string type, string value, double odataVersion, string paramPrefix)
 		{
 			type = type.ToLower();
-			if (type.IndexOf("edm.") > 0) type = TextHelper.a(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = TextHelper.Substring(type, type.IndexOf("edm."));
 
 			if (value == null)
 				value = "null";
 
 			if (!StringHelper.GD(paramPrefix) && value.StartsWith(paramPrefix + "'"))
-				value = TextHelper.a(value, value.IndexOf(paramPrefix) + paramPrefix.Length + 1, value.Length - 1);
+				value = TextHelper.Substring(value, value.IndexOf(paramPrefix) + paramPrefix.Length + 1, value.Length - 1);
 			else if (odataVersion >= 4)
 			{
 				if ((type.Equals("edm.binary") && value.IndexOf("binary'") == 0) ||
 					(type.Equals("edm.duration") && value.IndexOf("duration'") == 0) ||
 					(type.Equals("edm.string") && value.IndexOf("'") == 0))
 				{
-					value = TextHelper.a(value, value.IndexOf("'") + 1, value.Length - 1);
+					value = TextHelper.Substring(value, value.IndexOf("'") + 1, value.Length - 1);
 				}
 			}
 			else
@@ -488,7 +488,7 @@ namespace ODataProvider
 					(type.Equals("edm.string") && value.IndexOf("'") == 0)
 				)
 				{
-					value = TextHelper.a(value, value.IndexOf("'") + 1, value.Length - 1);
+					value = TextHelper.Substring(value, value.IndexOf("'") + 1, value.Length - 1);
 				}
 				else if ((type.Equals("edm.int64") && value.EndsWith("l")) ||
 					(type.Equals("edm.decimal") && value.EndsWith("m")) ||
@@ -497,7 +497,7 @@ namespace ODataProvider
 					(type.Equals("edm.float") && value.EndsWith("f"))
 				)
 				{
-					value = TextHelper.a(value, 0, value.Length - 1);
+					value = TextHelper.Substring(value, 0, value.Length - 1);
 				}
 			}
 

@@ -28,7 +28,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		if(table!=null&&(StringHelper.sN(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.sN(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
 			// The parent name is the segment before the last one in the href. For example,
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
-			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.a(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.a(parentName,parentName.LastIndexOf('/')+1);args.LJ(operation,RequestData);
+			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.LJ(operation,RequestData);
 		} else {
 			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.AI("entityset",EntitySetName);
 			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.sh(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Dy("_odatatablefeeddata");}
@@ -61,8 +61,8 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 				if(!StringHelper.GD(href)) {
 					// Trims one trailing slash, then keeps the last path segment. For example,
 					// "svc/Lists/Items/" becomes "Items", which maps to the exposed table name.
-					if(href.LastIndexOf('/')==href.Length-1)href=TextHelper.a(href,0,href.Length-1);
-					if(href.LastIndexOf('/')>-1&&href.LastIndexOf('/')!=href.Length-1)href=TextHelper.a(href,href.LastIndexOf('/')+1);
+					if(href.LastIndexOf('/')==href.Length-1)href=TextHelper.Substring(href,0,href.Length-1);
+					if(href.LastIndexOf('/')>-1&&href.LastIndexOf('/')!=href.Length-1)href=TextHelper.Substring(href,href.LastIndexOf('/')+1);
 					TableRenames.O(href,table.GetTableName());
 				}
 			}
@@ -362,7 +362,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 				string typeName=relation.Description;
 				// A qualified type is split at its last dot. For example, "A.B.Order" gives
 				// namespace "A.B" and type "Order", which overrides the namespace passed in.
-				if(relation.Description.IndexOf('.') > 0) {schemaNamespace=TextHelper.a(typeName, 0, typeName.LastIndexOf('.'));typeName=TextHelper.a(typeName, typeName.LastIndexOf('.')+1
+				if(relation.Description.IndexOf('.') > 0) {schemaNamespace=TextHelper.Substring(typeName, 0, typeName.LastIndexOf('.'));typeName=TextHelper.Substring(typeName, typeName.LastIndexOf('.')+1
 			);
 				}
 				foreach(MetadataCache cache in model.Items) {
@@ -394,7 +394,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			TableSchema result = null;
 			if(!StringHelper.GD(relation.Description)) {
 				string typeName=relation.Description;
-				if(relation.Description.IndexOf('.') > 0) {schemaNamespace=TextHelper.a(typeName, 0, typeName.LastIndexOf('.'));typeName=TextHelper.a(typeName, typeName.LastIndexOf('.')+1);}
+				if(relation.Description.IndexOf('.') > 0) {schemaNamespace=TextHelper.Substring(typeName, 0, typeName.LastIndexOf('.'));typeName=TextHelper.Substring(typeName, typeName.LastIndexOf('.')+1);}
 				foreach(MetadataCache cache in model.Items) {
 					if(cache.Namespace.Equals(schemaNamespace) || cache.ServiceVersion.Equals(schemaNamespace)) {
 						if(cache.Entities.ContainsKey(relation.Description))result = cache.Entities.e(relation.Description);
@@ -412,7 +412,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		string result;
 		// Splits at the first dot, unlike the last-dot split used for type lookups. For example,
 		// "A.B.Order" becomes "B.Order".
-		if(name.IndexOf('.')>0)result=TextHelper.a(name,name.IndexOf('.')+1);
+		if(name.IndexOf('.')>0)result=TextHelper.Substring(name,name.IndexOf('.')+1);
 		else result=name;
 		return result;
 	}

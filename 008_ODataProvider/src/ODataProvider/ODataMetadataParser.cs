@@ -277,7 +277,7 @@ namespace ODataProvider
 							else if(entitySet.Caption.StartsWith(other.ServiceVersion+"."))
 							{
 								string typeName=entitySet.Caption;
-								typeName=TextHelper.a(typeName,other.ServiceVersion.Length+1);
+								typeName=TextHelper.Substring(typeName,other.ServiceVersion.Length+1);
 								if(other.Entities.Contains(typeName))
 								{
 									entity=other.Entities.e(typeName);
@@ -314,7 +314,7 @@ namespace ODataProvider
 					string typeName=relation.Description;
 					if(typeName.StartsWith("Collection("))
 					{
-						relation.Description=TextHelper.a(typeName,11,typeName.Length-1);
+						relation.Description=TextHelper.Substring(typeName,11,typeName.Length-1);
 						relation.IsSelected=true;
 					}
 				}
@@ -366,7 +366,7 @@ namespace ODataProvider
 			if(!(StringHelper.GD(name)||StringHelper.GD(currentSchema.Namespace)||StringHelper.GD(currentSchema.ServiceVersion))&&name.StartsWith(currentSchema.ServiceVersion+"."))
 			{
 				string original=name;
-				name=currentSchema.Namespace+"."+TextHelper.a(original,currentSchema.ServiceVersion.Length+1);
+				name=currentSchema.Namespace+"."+TextHelper.Substring(original,currentSchema.ServiceVersion.Length+1);
 			}
 			return name;
 		}
@@ -680,7 +680,7 @@ namespace ODataProvider
 							string typeName=property.Name;
 							if(property.Name.IndexOf("Collection(")==0)
 							{
-								typeName=TextHelper.a(typeName,11,typeName.Length-1);
+								typeName=TextHelper.Substring(typeName,11,typeName.Length-1);
 								property.Name=typeName;
 								property.IsDescending=true;
 							}
@@ -845,7 +845,7 @@ namespace ODataProvider
 				}
 				if(parseError==null)
 				{
-					elementPath=TextHelper.a(elementPath,0,elementPath.LastIndexOf('/'));
+					elementPath=TextHelper.Substring(elementPath,0,elementPath.LastIndexOf('/'));
 				}
 				if(inTransformations)
 				{
@@ -922,7 +922,7 @@ namespace ODataProvider
 			string result;
 			if(name.IndexOf(':')!=-1)
 			{
-				result=TextHelper.a(name,name.IndexOf(':')+1);
+				result=TextHelper.Substring(name,name.IndexOf(':')+1);
 			}
 			else
 			{

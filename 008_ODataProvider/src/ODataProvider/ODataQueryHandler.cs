@@ -123,7 +123,7 @@ namespace ODataProvider {
           urlResolved = resolvedFromParent = this.ResolveNavigationUrl( args, RequestData, table, columns, parser.GetSelect() );
           if ( !resolvedFromParent && !parentIsSingle ) {
             string navigationHref = table.GetExtraInfo( "other:TableHref" );
-            Options.SetResourceName( TextHelper.a( navigationHref, navigationHref.LastIndexOf( '/' ) + 1 ) );
+            Options.SetResourceName( TextHelper.Substring( navigationHref, navigationHref.LastIndexOf( '/' ) + 1 ) );
             AddParentIds( columns, RequestData );
           }
         }
@@ -228,14 +228,14 @@ namespace ODataProvider {
         // Tokens of the form "page|link" carry the page number before the first bar; chained and
         // offset tokens keep their bars, so they are not split.
         if ( !nextToken.StartsWith( "rabbithole=" ) && !nextToken.StartsWith( "cdataoffset=" ) && nextToken.IndexOf( "|" ) > -1 ) {
-          pageNumber = StringHelper.GR( TextHelper.a( nextToken, 0, nextToken.IndexOf( "|" ) ) );
-          nextToken = TextHelper.a( nextToken, nextToken.IndexOf( "|" ) + 1 );
+          pageNumber = StringHelper.GR( TextHelper.Substring( nextToken, 0, nextToken.IndexOf( "|" ) ) );
+          nextToken = TextHelper.Substring( nextToken, nextToken.IndexOf( "|" ) + 1 );
         }
 
         if ( nextToken.IndexOf( "cdataoffset=" ) > -1 ) {
           // "cdataoffset=" is 12 characters, so the rest of the token is the skip value; anything
           // unparsable falls back to zero.
-          this.SkipCount = StringHelper.ss( TextHelper.a( nextToken, 12 ), 0 );
+          this.SkipCount = StringHelper.ss( TextHelper.Substring( nextToken, 12 ), 0 );
         } else {
           ApplyDirectUrl( nextToken );
           urlResolved = true;
@@ -374,7 +374,7 @@ namespace ODataProvider {
               if ( !resolvedFromParent ) {
                 RequestData.AI( "expand", Options.GetResourcePath() );
                 if ( !urlResolved || RequestData.Dk( "url" ).Contains( "$expand=" ) ) {
-                  this.PushedNavigationName = TextHelper.a( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
+                  this.PushedNavigationName = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
                   RequestData.AI( "pushonnavigation", this.PushedNavigationName );
                 }
               } else {
@@ -383,12 +383,12 @@ namespace ODataProvider {
 
               // Cuts tableHref back to the parent path, e.g. "svc/Orders/Items" becomes
               // "svc/Orders".
-              tableHref = TextHelper.a( tableHref, 0, tableHref.LastIndexOf( '/' ) );
+              tableHref = TextHelper.Substring( tableHref, 0, tableHref.LastIndexOf( '/' ) );
             }
           } else {
             if ( !StringHelper.GD( tableHref ) ) {
-              this.PushedNavigationName = TextHelper.a( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
-              tableHref = TextHelper.a( tableHref, 0, tableHref.LastIndexOf( "/" ) );
+              this.PushedNavigationName = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
+              tableHref = TextHelper.Substring( tableHref, 0, tableHref.LastIndexOf( "/" ) );
             }
           }
         } else {
@@ -416,11 +416,11 @@ namespace ODataProvider {
                 // This compares against Length + 1, which LastIndexOf can never return, so the
                 // trailing-slash trim below does not run.
                 if ( slashIndex == tableHref.Length + 1 ) {
-                  tableHref = TextHelper.a( tableHref, 0, tableHref.Length - 1 );
+                  tableHref = TextHelper.Substring( tableHref, 0, tableHref.Length - 1 );
                   slashIndex = tableHref.LastIndexOf( "/" );
                 }
 
-                relativeUrl = TextHelper.a( tableHref, 0, slashIndex ) + "/" + relativeUrl;
+                relativeUrl = TextHelper.Substring( tableHref, 0, slashIndex ) + "/" + relativeUrl;
               }
 
               RequestData.AI( "url", relativeUrl );
@@ -525,11 +525,11 @@ namespace ODataProvider {
     string ApplyDirectUrl( string url ) {
       if ( url.StartsWith( "rabbithole=" ) ) {
         if ( url.IndexOf( "|" ) > -1 ) {
-          url = TextHelper.a( url, 11 );
-          pendingLink = "rabbithole=" + TextHelper.a( url, url.IndexOf( '|' ) + 1 );
-          url = TextHelper.a( url, 0, url.IndexOf( '|' ) );
+          url = TextHelper.Substring( url, 11 );
+          pendingLink = "rabbithole=" + TextHelper.Substring( url, url.IndexOf( '|' ) + 1 );
+          url = TextHelper.Substring( url, 0, url.IndexOf( '|' ) );
         } else {
-          url = TextHelper.a( url, 11 );
+          url = TextHelper.Substring( url, 11 );
           pendingLink = "";
         }
       }
@@ -588,15 +588,15 @@ namespace ODataProvider {
     bool ResolveNavigationUrl( CommandArguments args, BuilderState state, EvdeFen.Sql.TableInfo table, EvdeFen.Sql.ColumnInfo[] columns, EvdeFen.Sql.SqlQueryStatement statement ) {
       StringDictionary<string, ColumnMetadata> keyValues = new StringDictionary<string, ColumnMetadata>();
       string tableHref = table.GetExtraInfo( "other:TableHref" );
-      string entitySet = TextHelper.a( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
+      string entitySet = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
       string parentName = null;
       if ( !StringHelper.GD( table.GetExtraInfo( "other:TableParentName" ) ) ) {
         parentName = table.GetExtraInfo( "other:TableParentName" );
       } else {
         // With no parent name given, the segment before the last one of the href is used, e.g.
         // "svc/Orders/Items" gives "Orders".
-        parentName = TextHelper.a( tableHref, 0, tableHref.LastIndexOf( '/' ) );
-        parentName = TextHelper.a( parentName, parentName.LastIndexOf( '/' ) + 1 );
+        parentName = TextHelper.Substring( tableHref, 0, tableHref.LastIndexOf( '/' ) );
+        parentName = TextHelper.Substring( parentName, parentName.LastIndexOf( '/' ) + 1 );
       }
 
       if ( !ODataRequestBuilder.ValidateKeyColumns( columns, ( EvdeFen.Sql.IDataConnection )Connection, keyValues, statement, StringHelper.sh( table.GetExtraInfo( "other:ParentIsSingle" ), false ) ) ) {
@@ -715,7 +715,7 @@ namespace ODataProvider {
               if ( !StringHelper.GD( pendingLink ) && !StringHelper.GD( nextPage ) ) {
                 // A page's own next link goes in front of the remaining chain, so its pages are
                 // read before the chain goes on.
-                nextLink = "rabbithole=" + ( nextPage.StartsWith( "rabbithole=" ) ? TextHelper.a( nextPage, 11 ) : nextPage ) + "|" + TextHelper.a( pendingLink, 11 );
+                nextLink = "rabbithole=" + ( nextPage.StartsWith( "rabbithole=" ) ? TextHelper.Substring( nextPage, 11 ) : nextPage ) + "|" + TextHelper.Substring( pendingLink, 11 );
               } else if ( !StringHelper.GD( nextPage ) ) {
                 nextLink = nextPage;
               } else if ( !StringHelper.GD( pendingLink ) ) {
@@ -780,7 +780,7 @@ namespace ODataProvider {
       string resolved, path;
 
       if ( link.IndexOf( '/' ) == 0 ) {
-        link = TextHelper.a( link, 1 );
+        link = TextHelper.Substring( link, 1 );
       }
 
       resolved = ( baseUrl.EndsWith( "/" ) ? baseUrl : baseUrl + "/" ) + link;
@@ -788,17 +788,17 @@ namespace ODataProvider {
       path = null;
 
       if ( baseUrl.StartsWith( "https" ) ) {
-        path = TextHelper.a( baseUrl, 8 );
+        path = TextHelper.Substring( baseUrl, 8 );
       } else {
-        path = TextHelper.a( baseUrl, 7 );
+        path = TextHelper.Substring( baseUrl, 7 );
       }
 
       // When the link repeats the base path, that part is dropped so it is not doubled, e.g. base
       // "h/svc/" with link "svc/X" gives "h/svc/X".
       if ( path.IndexOf( '/' ) > -1 && ( path.IndexOf( '/' ) < path.Length - 1 ) ) {
-        path = TextHelper.a( path, path.IndexOf( '/' ) + 1 );
+        path = TextHelper.Substring( path, path.IndexOf( '/' ) + 1 );
         if ( link.StartsWith( path ) ) {
-          resolved = ( baseUrl.EndsWith( "/" ) ? baseUrl : baseUrl + "/" ) + TextHelper.a( link, path.Length );
+          resolved = ( baseUrl.EndsWith( "/" ) ? baseUrl : baseUrl + "/" ) + TextHelper.Substring( link, path.Length );
         }
       }
 

@@ -332,7 +332,7 @@ namespace ODataProvider {
 					{
 						selected.Add( name );
 						// Only the first segment of a dotted name is selected: a.b selects a.
-						name = name.IndexOf('.') > 0 ? TextHelper.a( name, 0, name.IndexOf('.')) : name;
+						name = name.IndexOf('.') > 0 ? TextHelper.Substring( name, 0, name.IndexOf('.')) : name;
 						AppendColumnPath(info, name, select, appended);
 					}
 					++index;
@@ -373,7 +373,7 @@ namespace ODataProvider {
 					if( selected.Contains(name) == true ) {
 						selected.Remove( name );
 					}
-					name = name.IndexOf('.') > 0 ? TextHelper.a( name, 0, name.IndexOf('.')) : name;
+					name = name.IndexOf('.') > 0 ? TextHelper.Substring( name, 0, name.IndexOf('.')) : name;
 					AppendColumnPath(info, name, select, appended);
 				}
 			}
@@ -919,7 +919,7 @@ namespace ODataProvider {
 								value = leftOperand.C;
 							}
 								
-							if( TextHelper.e( pseudoName, "EvdeFen.Filter" ) == true )
+							if( TextHelper.EqualsIgnoreCase( pseudoName, "EvdeFen.Filter" ) == true )
 							{
 								// Only the last such equality wins; earlier ones are cleared.
 								rewritten.V( 0 );
@@ -1020,18 +1020,18 @@ namespace ODataProvider {
 						enumType = leftOperand.Value;
 
 						if( enumType.IndexOf('|') > -1 ) 
-							enumType = TextHelper.a( enumType, enumType.LastIndexOf('|') + 1 );
+							enumType = TextHelper.Substring( enumType, enumType.LastIndexOf('|') + 1 );
 
-						enumType = TextHelper.a( enumType, 0, enumType.IndexOf( ".Edm." ));
+						enumType = TextHelper.Substring( enumType, 0, enumType.IndexOf( ".Edm." ));
 					}
 					else if((rightOperand.g == ColumnProvider.ColumnKind.Column && rightOperand.bbs != null) && (StringHelper.sh(rightOperand.bbs.GetExtraInfo("other:isenumeration"), false) && rightOperand.Value.IndexOf( ".Edm." ) > -1)) 
 					{
 						enumType = rightOperand.Value;
 
 						if( enumType.IndexOf('|') > -1 ) 
-							enumType = TextHelper.a( enumType, enumType.LastIndexOf('|') + 1 );
+							enumType = TextHelper.Substring( enumType, enumType.LastIndexOf('|') + 1 );
 
-						enumType = TextHelper.a( enumType, 0, enumType.IndexOf( ".Edm." ));
+						enumType = TextHelper.Substring( enumType, 0, enumType.IndexOf( ".Edm." ));
 					}
 
 					string text = "";
@@ -1117,11 +1117,11 @@ namespace ODataProvider {
 
 											// Remove leading wildcard.
 											if( pattern.IndexOf('%') == 0 )
-												pattern = TextHelper.a( pattern, 1);
+												pattern = TextHelper.Substring( pattern, 1);
 
 											// Remove trailing wildcard.
 											if( pattern.IndexOf('%') == pattern.Length - 1 )
-												pattern = TextHelper.a( pattern, 0, pattern.Length - 1);
+												pattern = TextHelper.Substring( pattern, 0, pattern.Length - 1);
 
 											rightOperand.C = pattern;
 										}
@@ -1203,9 +1203,9 @@ namespace ODataProvider {
 			
 			// The '%' at both ends is checked on the text after the first '%', so a lone "%" falls
 			// through to the endswith branch.
-			if(value.StartsWith("%") && TextHelper.a(value, 1).EndsWith("%"))
+			if(value.StartsWith("%") && TextHelper.Substring(value, 1).EndsWith("%"))
 			{
-				value = TextHelper.a(value, 1, value.Length - 1);
+				value = TextHelper.Substring(value, 1, value.Length - 1);
 				// OData v4 uses contains(col,'v'); earlier versions use substringof('v',col) with
 				// the arguments reversed.
 				if(odataVersion > 3)
@@ -1215,12 +1215,12 @@ namespace ODataProvider {
 			}
 			else if(value.EndsWith("%"))
 			{
-				value = TextHelper.a(value, 0, value.Length - 1);
+				value = TextHelper.Substring(value, 0, value.Length - 1);
 				result = "startswith(" + column + ", '" + value + "')";
 			}
 			else if(value.StartsWith("%"))
 			{
-				value = TextHelper.a(value, 1);
+				value = TextHelper.Substring(value, 1);
 				result = "endswith(" + column + ", '" + value + "')";
 			} else 
 				result = column + " eq '" + value + "'";

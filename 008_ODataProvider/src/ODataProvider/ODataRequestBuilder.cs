@@ -430,7 +430,7 @@ namespace ODataProvider {
 			bool flag = StringHelper.GD(id) || !id.ToLower().StartsWith("http") || !(id.IndexOf('(') > -1);
 			if ( !flag )
 			{
-				string keyText = TextHelper.a(id, id.IndexOf('(') + 1, id.Length - 1);
+				string keyText = TextHelper.Substring(id, id.IndexOf('(') + 1, id.Length - 1);
 				string[] keyParts = StringHelper.jC(keyText, true, ',');
 				flag = keyParts.Length != 1 || !(keyParts[0].IndexOf('=') == -1);
 				if ( !flag )
@@ -460,8 +460,8 @@ namespace ODataProvider {
 						flag = part.IndexOf('=') <= -1;
 						if ( !flag )
 						{
-							string keyName = TextHelper.a(part, 0, part.IndexOf('='));
-							string keyValue = TextHelper.a(part, part.IndexOf('=') + 1, part.Length);
+							string keyName = TextHelper.Substring(part, 0, part.IndexOf('='));
+							string keyValue = TextHelper.Substring(part, part.IndexOf('=') + 1, part.Length);
 							ColumnInfo column = null;
 							flag = !columns.e(keyName);
 							if ( !flag )
@@ -503,7 +503,7 @@ namespace ODataProvider {
 				flag = !StringHelper.sh(column.GetExtraInfo("other:isenumeration"), false);
 				if ( !flag )
 				{
-					prefix = TextHelper.a(dataType, 0, dataType.IndexOf(".Edm."));
+					prefix = TextHelper.Substring(dataType, 0, dataType.IndexOf(".Edm."));
 				}
 			}
 			return prefix;
@@ -581,7 +581,7 @@ namespace ODataProvider {
 								flag = !name.StartsWith(candidate);
 								if ( !flag )
 								{
-									values.s(TextHelper.a(name, candidate.Length), values.r(name));
+									values.s(TextHelper.Substring(name, candidate.Length), values.r(name));
 									break;
 								}
 							}
@@ -598,7 +598,7 @@ namespace ODataProvider {
 								flag = !name.StartsWith(candidate);
 								if ( !flag )
 								{
-									values.s(TextHelper.a(name, candidate.Length), values.r(name));
+									values.s(TextHelper.Substring(name, candidate.Length), values.r(name));
 									break;
 								}
 							}
@@ -691,7 +691,7 @@ namespace ODataProvider {
 				flag = !url.Contains(response.AC(nameKey, 0));
 				if ( !flag )
 				{
-					url = TextHelper.a(url, 0, url.IndexOf(response.AC(nameKey, 0)));
+					url = TextHelper.Substring(url, 0, url.IndexOf(response.AC(nameKey, 0)));
 				}
 				flag = url.EndsWith("?") || url.EndsWith("&");
 				if ( !flag )
@@ -1024,20 +1024,20 @@ namespace ODataProvider {
 						flag = dataType.IndexOf("Edm.") == 0 || !(internalName.IndexOf(".") > 0);
 						if ( !flag )
 						{
-							string typePrefix = TextHelper.a(dataType, 0, dataType.IndexOf("Edm."));
+							string typePrefix = TextHelper.Substring(dataType, 0, dataType.IndexOf("Edm."));
 							ColumnMetadata parent = new ColumnMetadata();
 							parent.NavigationTargets = new StringDictionary<string, ColumnMetadata>();
 							flag = !internalName.StartsWith(typePrefix);
 							if ( !flag )
 							{
-								string remainder = TextHelper.a(internalName, typePrefix.Length);
-								column.InternalColumnName = TextHelper.a(remainder, remainder.IndexOf(".") + 1);
-								parent.Name = TextHelper.a(remainder, 0, remainder.IndexOf("."));
+								string remainder = TextHelper.Substring(internalName, typePrefix.Length);
+								column.InternalColumnName = TextHelper.Substring(remainder, remainder.IndexOf(".") + 1);
+								parent.Name = TextHelper.Substring(remainder, 0, remainder.IndexOf("."));
 							}
 							else
 							{
-								column.InternalColumnName = TextHelper.a(internalName, internalName.IndexOf(".") + 1);
-								parent.Name = TextHelper.a(internalName, 0, internalName.IndexOf("."));
+								column.InternalColumnName = TextHelper.Substring(internalName, internalName.IndexOf(".") + 1);
+								parent.Name = TextHelper.Substring(internalName, 0, internalName.IndexOf("."));
 							}
 							flag = !result.ContainsKey(parent.InternalColumnName);
 							if ( !flag )
@@ -1047,7 +1047,7 @@ namespace ODataProvider {
 							}
 							else
 							{
-								parent.InternalDataType = TextHelper.a(dataType, 0, dataType.IndexOf("Edm.") - 1);
+								parent.InternalDataType = TextHelper.Substring(dataType, 0, dataType.IndexOf("Edm.") - 1);
 								parent.NavigationTargets.O(column.InternalColumnName, column);
 								result.O(parent.InternalColumnName, parent);
 							}
@@ -1058,7 +1058,7 @@ namespace ODataProvider {
 							if ( !flag )
 							{
 								column.InternalColumnName = internalName;
-								column.InternalDataType = TextHelper.a(dataType, 0, dataType.IndexOf(".Edm."));
+								column.InternalDataType = TextHelper.Substring(dataType, 0, dataType.IndexOf(".Edm."));
 								result.O(column.InternalColumnName, column);
 							}
 							else
@@ -1336,7 +1336,7 @@ namespace ODataProvider {
 			{
 				string tableFormat = table.GetExtraInfo("other:ContentType");
 				string dataFormat = this.Connection.GetConnectionProperty("DataFormat");
-				flag = (StringHelper.GD(tableFormat) || !TextHelper.e(tableFormat, "JSON")) && (StringHelper.GD(dataFormat) || !TextHelper.e(dataFormat, "JSON"));
+				flag = (StringHelper.GD(tableFormat) || !TextHelper.EqualsIgnoreCase(tableFormat, "JSON")) && (StringHelper.GD(dataFormat) || !TextHelper.EqualsIgnoreCase(dataFormat, "JSON"));
 				if ( !flag )
 				{
 					contentType = "application/json";
@@ -1369,10 +1369,10 @@ namespace ODataProvider {
 					flag = !href.EndsWith("/");
 					if ( !flag )
 					{
-						href = TextHelper.a(href, 0, href.Length - 1);
+						href = TextHelper.Substring(href, 0, href.Length - 1);
 					}
-					this.RequestData.AI("url", TextHelper.a(href, 0, href.LastIndexOf("/")));
-					entitySet = TextHelper.a(href, href.LastIndexOf("/") + 1);
+					this.RequestData.AI("url", TextHelper.Substring(href, 0, href.LastIndexOf("/")));
+					entitySet = TextHelper.Substring(href, href.LastIndexOf("/") + 1);
 				}
 			}
 			flag = !StringHelper.GD(entitySet);
@@ -1551,7 +1551,7 @@ namespace ODataProvider {
 					if ( !flag )
 					{
 						name = name.ToLower();
-						flag = skipEtag || !this.UseETags || name.IndexOf("etag") != 0 || name.Length != 4 && !StringHelper.WO(TextHelper.a(name, 4));
+						flag = skipEtag || !this.UseETags || name.IndexOf("etag") != 0 || name.Length != 4 && !StringHelper.WO(TextHelper.Substring(name, 4));
 						if ( !flag )
 						{
 							continue;
@@ -1600,7 +1600,7 @@ namespace ODataProvider {
 			bool flag = text.Length <= 127;
 			if ( !flag )
 			{
-				result = TextHelper.a(text, 0, 127);
+				result = TextHelper.Substring(text, 0, 127);
 			}
 			else
 			{
@@ -1658,7 +1658,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.Entities.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1670,7 +1670,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.Entities.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1697,7 +1697,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.ComplexTypes.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1709,7 +1709,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.ComplexTypes.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1736,7 +1736,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.Associations.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1748,7 +1748,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.Associations.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1796,7 +1796,7 @@ namespace ODataProvider {
 								flag = version.IndexOf(';') <= -1;
 								if ( !flag )
 								{
-									version = TextHelper.a(version, 0, version.IndexOf(';'));
+									version = TextHelper.Substring(version, 0, version.IndexOf(';'));
 								}
 								connection.SetConnectionProperty("_DetectedODataVersion", version);
 							}
@@ -1809,7 +1809,7 @@ namespace ODataProvider {
 									flag = version.IndexOf(';') <= -1;
 									if ( !flag )
 									{
-										version = TextHelper.a(version, 0, version.IndexOf(';'));
+										version = TextHelper.Substring(version, 0, version.IndexOf(';'));
 									}
 									connection.SetConnectionProperty("_DetectedODataVersion", version);
 								}

@@ -44,7 +44,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     String [] parentIdNames = args.Qt().Do("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
-      parentIds.O(TextHelper.a(name, 9), args.DL(name));
+      parentIds.O(TextHelper.Substring(name, 9), args.DL(name));
     }
     if (!StringHelper.GD(base.Context.DL("format"))) {
       PayloadFormat = base.Context.DL("format").ToUpper();
@@ -299,10 +299,10 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       if (StringHelper.GD(PushOnNavigation)) {
         if (parentType.Equals("EntitySet")) {
           // Removes the trailing slash, so "/json/d/results/" becomes "/json/d/results".
-          repeatPaths.Add(TextHelper.a(resultsPath, 0, resultsPath.Length - 1));
+          repeatPaths.Add(TextHelper.Substring(resultsPath, 0, resultsPath.Length - 1));
           repeatPaths.Add("/json/value" + entityName);
         } else {
-          repeatPaths.Add(TextHelper.a(resultsPath, 0, resultsPath.Length - 1));
+          repeatPaths.Add(TextHelper.Substring(resultsPath, 0, resultsPath.Length - 1));
           repeatPaths.Add("/json" + entityName);
         }
         MapRepeatPaths(nameMap, repeatPaths, subRepeatPaths, collectionMap, collections);

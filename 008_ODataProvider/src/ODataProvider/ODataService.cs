@@ -266,7 +266,7 @@ namespace ODataProvider {
 					rlog.FlushEntries();
 
 					//Get the last index of the "/"
-					orig_url = TextHelper.a(outputTables, 0, outputTables.LastIndexOf('/') + 1);
+					orig_url = TextHelper.Substring(outputTables, 0, outputTables.LastIndexOf('/') + 1);
 					try {
 						//Now pull the information
 						rlog.ServiceRoot = orig_url;
@@ -601,7 +601,7 @@ namespace ODataProvider {
 				// Each part's body begins after its first blank line; the +2 keeps one line break
 				// at the front of the body.
 				if (s.IndexOf("\r\n\r\n") > -1) {
-					responses.Add(TextHelper.a(s, s.IndexOf("\r\n\r\n") + 2));
+					responses.Add(TextHelper.Substring(s, s.IndexOf("\r\n\r\n") + 2));
 				}
 			}
 
@@ -842,7 +842,7 @@ namespace ODataProvider {
 						// "Orders,Items".
 						if (expandClause.StartsWith("Inline")) {
 							//Don't need the first term in the expand clause - it has already been checked
-							expandClause = TextHelper.a(expandClause, 6, expandClause.Length);
+							expandClause = TextHelper.Substring(expandClause, 6, expandClause.Length);
 							expandClause = StringHelper.jk(expandClause, ",Inline", "");
 						}
 					}
@@ -925,7 +925,7 @@ namespace ODataProvider {
 					if (!StringHelper.GD(Context.DL("customqueryoptions"))) {
 						string custom = Context.DL("customqueryoptions");
 						if (custom.StartsWith("&")) {
-							custom = TextHelper.a(custom, 1, custom.Length - 1);
+							custom = TextHelper.Substring(custom, 1, custom.Length - 1);
 						}
 						prefix += custom;
 					}
@@ -943,7 +943,7 @@ namespace ODataProvider {
 					// Each option ends in '&'; the last one is cut, e.g. "Items?$top=5&" becomes
 					// "Items?$top=5".
 					if (prefix.EndsWith("&")) {
-						prefix = TextHelper.a(prefix, 0, prefix.Length - 1);
+						prefix = TextHelper.Substring(prefix, 0, prefix.Length - 1);
 					}
 
 					queryString = prefix;
@@ -958,7 +958,7 @@ namespace ODataProvider {
 			// its FormDigestValue is sent as X-RequestDigest. The request URL is restored before
 			// the real call.
 			if (StringHelper.sh(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
-				string cutIndex = TextHelper.a(url, 0, url.IndexOf("/_api/") + 6);
+				string cutIndex = TextHelper.Substring(url, 0, url.IndexOf("/_api/") + 6);
 				string origUrl = rText.eY();
 				rText.iO(cutIndex + "contextinfo");
 				HttpRequestHandler contextInfo = new HttpRequestHandler(rText);
@@ -996,7 +996,7 @@ namespace ODataProvider {
 						bool tokenToLower = StringHelper.sh(Context.DL("UseLowerCaseForBearerToken"), false);
 						string tokenString = OAuthFlow.BuildSignedUrl(rauto, "GET", oDataConnectionString);
 						if (tokenToLower && tokenString.StartsWith("Bearer")) {
-							tokenString = "b" + TextHelper.a(tokenString, 1);
+							tokenString = "b" + TextHelper.Substring(tokenString, 1);
 						}
 						rText.W("Authorization", tokenString);
 					}
@@ -1163,7 +1163,7 @@ namespace ODataProvider {
 							//type could have the rest of the schema in it if its complexName
 							if (tpe.IndexOf("Edm.") > -1) {
 								//we have the entity type and then Edm.<primtitivetype> - we just need the primitivetype
-								p.InternalDataType = TextHelper.a(tpe, tpe.IndexOf("Edm."));
+								p.InternalDataType = TextHelper.Substring(tpe, tpe.IndexOf("Edm."));
 							} else {
 								p.InternalDataType = tpe;
 							}
@@ -1177,7 +1177,7 @@ namespace ODataProvider {
 							p.Caption = Context.LQ("propertyvalue", i);
 						}
 						p.InternalColumnName = key;
-						p.InternalDataType = TextHelper.a(type, 0, type.IndexOf(".Edm."));
+						p.InternalDataType = TextHelper.Substring(type, 0, type.IndexOf(".Edm."));
 						p.IsEnumeration = true;
 						this.PropertyDefinitions.O(p.InternalColumnName, p); //add the name corresponding to the value type in case it is null						
 					} else {
@@ -1245,9 +1245,9 @@ namespace ODataProvider {
 			if (!StringHelper.GD(oVersion)) {
 				// Text after ';' is dropped, e.g. "3.0;NetFx" gives 3.0; "auto" maps to -1.
 				if (oVersion.IndexOf(';') > 0) {
-					oVersion = TextHelper.a(oVersion, 0, oVersion.IndexOf(';'));
+					oVersion = TextHelper.Substring(oVersion, 0, oVersion.IndexOf(';'));
 				}
-				if (TextHelper.e(oVersion, "auto")) {
+				if (TextHelper.EqualsIgnoreCase(oVersion, "auto")) {
 					this.ODataVersion = -1;
 				} else {
 					this.ODataVersion = StringHelper.q(oVersion, 3, CultureInfo.GetCultureInfo("en-US"));

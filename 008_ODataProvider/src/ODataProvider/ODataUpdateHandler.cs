@@ -56,10 +56,10 @@ namespace ODataProvider {
       string sourceTblName = parser.GetUpdate().GetSelect().GetTable().GetName();
       string destTblName = table.GetTableName();
       String tableHRef = table.GetExtraInfo("other:TableHref");
-      String host = TextHelper.a(tableHRef, tableHRef.IndexOf("://") + 3);
+      String host = TextHelper.Substring(tableHRef, tableHRef.IndexOf("://") + 3);
       bool condition = host.IndexOf("/") > -1;
       if (condition) {
-        host = TextHelper.a(host, 0, host.IndexOf("/"));
+        host = TextHelper.Substring(host, 0, host.IndexOf("/"));
       }
       double version = GetODataVersionNumber();
       string contentType = GetContentType(table);

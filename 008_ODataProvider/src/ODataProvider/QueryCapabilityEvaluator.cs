@@ -92,7 +92,7 @@ namespace ODataProvider{
 					bool useResourceName = foundNavSets && ODataRequestBuilder.ValidateKeyColumns(tableMetadata.W(), bdk, new StringDictionary<string, ColumnMetadata>(), statement, StringHelper.sh(tableDetails.GetExtraInfo("other:ParentIsSingle"), false));
 					if (useResourceName)
 					{
-						translator.SetResourceName(TextHelper.a(tableHref, tableHref.LastIndexOf('/') + 1));
+						translator.SetResourceName(TextHelper.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 					}
 					flag = translator.TryBuildFilter(statement);
 				}

@@ -163,11 +163,11 @@ namespace ODataProvider {
             // A leading '@' is stripped, and so is '?' unless it is the whole name, so "@id",
             // "?id" and "id" all match one another.
             if (name[0] == '@' || (name[0] == '?' && name.Length > 1))
-                name = TextHelper.a(name, 1);
+                name = TextHelper.Substring(name, 1);
             foreach (QueryParameter parameter in all) {
                 string parameterName = parameter.GetName();
                 if (parameterName[0] == '@' || (parameterName[0] == '?' && parameterName.Length > 1))
-                    parameterName = TextHelper.a(parameterName, 1);
+                    parameterName = TextHelper.Substring(parameterName, 1);
                 if (AliasHelper.Y(name, parameterName))
                     return parameter;
             }

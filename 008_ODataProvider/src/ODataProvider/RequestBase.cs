@@ -127,7 +127,7 @@ internal abstract class RequestBase : ProtocolBase
 				for (int index = 0; index < cookieKeys.Length; index++)
 				{
 					string key = cookieKeys[index];
-					this.Cookies.s(TextHelper.a(key, 7), Parameters.DL(key));
+					this.Cookies.s(TextHelper.Substring(key, 7), Parameters.DL(key));
 				}
 			}
 			if (args.DE("internalconfig") > 0)
@@ -557,7 +557,7 @@ internal abstract class RequestBase : ProtocolBase
 			{
 				if (value.StartsWith("file://"))
 				{
-					Data = StringHelper.s(TextHelper.a(value, "file://".Length));
+					Data = StringHelper.s(TextHelper.Substring(value, "file://".Length));
 				}
 				else
 				{

@@ -285,17 +285,17 @@ namespace ODataProvider
 			if (catalog == null)
 			{
 				prefix = BuildKey(catalog, null, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 3);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 3);
 			}
 			else if (schema == null)
 			{
 				prefix = BuildKey(catalog, null, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 2);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 2);
 			}
 			else
 			{
 				prefix = BuildKey(catalog, schema, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 1);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 1);
 			}
 
 			ValueList<ColumnInfo> retValList = null;

@@ -61,7 +61,7 @@ namespace ODataProvider
 
                             if (returnsCollection)
                             {
-                                returnType = ODataProvider.TextHelper.a(returnType, 11, returnType.Length - 1);
+                                returnType = ODataProvider.TextHelper.Substring(returnType, 11, returnType.Length - 1);
                             }
 
                             string collectionProperty = "";

@@ -1143,7 +1143,7 @@ namespace ODataProvider
 			string schema = GetSchemaName();
 			// The default "SharePoint" schema maps to Location itself. Any other schema maps to a
 			// location combined with the schema name, which ValidateLocation requires to exist.
-			if (schema == null || TextHelper.e(schema, "SharePoint"))
+			if (schema == null || TextHelper.EqualsIgnoreCase(schema, "SharePoint"))
 			{
 				return this.GetLocation();
 			}
@@ -2010,7 +2010,7 @@ namespace ODataProvider
 			}
 			// Surrounding whitespace is trimmed and each line becomes one ";"-separated pair, so a
 			// file with "A=1" and "B=2" on separate lines parses like "A=1;B=2".
-			content = TextHelper.a(content, start, end + 1).Replace("\r\n", "\n").Replace("\n", ";");
+			content = TextHelper.Substring(content, start, end + 1).Replace("\r\n", "\n").Replace("\n", ";");
 
 			NameValueStore values = ColumnProvider.O(content);
 			KeyEnumerator keys = values.i();

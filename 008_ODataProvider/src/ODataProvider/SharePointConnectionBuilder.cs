@@ -1952,12 +1952,12 @@ namespace ODataProvider
         if (!check)
         {
           string[] parts = new string[6];
-          parts[0] = ODataProvider.TextHelper.a(value, 0, 4);
+          parts[0] = ODataProvider.TextHelper.Substring(value, 0, 4);
           parts[1] = "-";
-          parts[2] = ODataProvider.TextHelper.a(value, 4, 6);
+          parts[2] = ODataProvider.TextHelper.Substring(value, 4, 6);
           parts[3] = "-";
-          parts[4] = ODataProvider.TextHelper.a(value, 6, 8);
-          parts[5] = ODataProvider.TextHelper.a(value, 8);
+          parts[4] = ODataProvider.TextHelper.Substring(value, 6, 8);
+          parts[5] = ODataProvider.TextHelper.Substring(value, 8);
           value = string.Concat(parts);
         }
         try
@@ -2104,8 +2104,8 @@ namespace ODataProvider
           path = ODataProvider.StringHelper.GN(itemUrl);
           upperPath = path.ToUpper();
           location = new DocumentLocation();
-          location.a = ODataProvider.TextHelper.a(path, upperPath.IndexOf(listName.ToUpper()) + listName.Length + 1);
-          location.q = ODataProvider.TextHelper.a(path, 0, upperPath.IndexOf(listName.ToUpper()));
+          location.a = ODataProvider.TextHelper.Substring(path, upperPath.IndexOf(listName.ToUpper()) + listName.Length + 1);
+          location.q = ODataProvider.TextHelper.Substring(path, 0, upperPath.IndexOf(listName.ToUpper()));
           location.I = listName;
         }
         else
@@ -2311,12 +2311,12 @@ namespace ODataProvider
       }
       else
       {
-        first = ODataProvider.StringHelper.GT(ODataProvider.TextHelper.a(value, 0, 1));
+        first = ODataProvider.StringHelper.GT(ODataProvider.TextHelper.Substring(value, 0, 1));
         rest = "";
         check = value.Length <= 1;
         if (!check)
         {
-          rest = ODataProvider.StringHelper.GO(ODataProvider.TextHelper.a(value, 1));
+          rest = ODataProvider.StringHelper.GO(ODataProvider.TextHelper.Substring(value, 1));
         }
         result = first + rest;
       }

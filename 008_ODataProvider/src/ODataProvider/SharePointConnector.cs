@@ -51,7 +51,7 @@ namespace ODataProvider{
 		public void SetSiteUrl(string location){
 			bool endsWith = !StringHelper.GD(location) && location.EndsWith("/");
 			if (endsWith){
-				this.siteUrl = TextHelper.a(location, 0, location.Length - 1);
+				this.siteUrl = TextHelper.Substring(location, 0, location.Length - 1);
 			}else{
 				this.siteUrl = location;
 			}

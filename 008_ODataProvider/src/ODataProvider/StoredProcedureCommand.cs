@@ -153,7 +153,7 @@ namespace ODataProvider
                     // A leading "@" is dropped before the name is matched.
                     if (s.StartsWith("@"))
                     {
-                        s = TextHelper.a(s, 1);
+                        s = TextHelper.Substring(s, 1);
                     }
                     int num = -1;
                     // A name starting with 1-9 is read as a 1-based position and renamed to the
@@ -189,7 +189,7 @@ namespace ODataProvider
                             // A name like "x#1" also passes when its part before "#", here "x",
                             // exists.
                             int num2 = s.IndexOf('#');
-                            if ((num2 == -1) || (parameterList.IndexOfParameter(TextHelper.a(s, 0, num2)) == -1))
+                            if ((num2 == -1) || (parameterList.IndexOfParameter(TextHelper.Substring(s, 0, num2)) == -1))
                             {
                                 object[] objArray3 = new object[] { s };
                                 throw ErrorFactory2.e("ExecuteException", "The parameter '{0}' does not exist.", objArray3);

@@ -207,7 +207,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
               EvdeFen.Sql.SpParameterInfo memberInfo = group.Parameters.e(member);
               string memberType = memberInfo.GetExtraInfo("other:odataparamtype");
               if (memberType.StartsWith("Collection(")) {
-                memberType = TextHelper.a(memberType, 11, memberType.Length - 1);
+                memberType = TextHelper.Substring(memberType, 11, memberType.Length - 1);
               }
               string enumType = "";
               bool isEnumeration = StringHelper.sh(memberInfo.GetExtraInfo("other:isenumeration"), false);

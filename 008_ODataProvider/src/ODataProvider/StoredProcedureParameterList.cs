@@ -48,11 +48,11 @@ namespace ODataProvider
                 for (int i = 0; i < this.e(); i++)
                 {
                     SpParameterInfo info = this.h(i);
-                    if (!(StringHelper.GD(a) || TextHelper.e(a, info.GetProcedureName())))
+                    if (!(StringHelper.GD(a) || TextHelper.EqualsIgnoreCase(a, info.GetProcedureName())))
                     {
                         continue;
                     }
-                    if ((b != null) && TextHelper.e(b, info.GetParameterName()))
+                    if ((b != null) && TextHelper.EqualsIgnoreCase(b, info.GetParameterName()))
                     {
                         return i;
                     }

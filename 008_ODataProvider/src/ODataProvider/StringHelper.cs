@@ -239,31 +239,25 @@ namespace ODataProvider
 	internal static partial class TextHelper
 	{
 		/// <summary>Whether the text is null or empty.</summary>
-		public static bool a(string text) { return string.IsNullOrEmpty(text); }
+		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
 
 		/// <summary>The builder's text from the start up to the end.</summary>
-		public static string b(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
+		public static string Substring(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
 
 		/// <summary>The text split at each separator.</summary>
-		public static string[] G(string text, string separator) { return (text ?? "").Split(new string[] { separator }, StringSplitOptions.None); }
+		public static string[] Split(string text, string separator) { return (text ?? "").Split(new string[] { separator }, StringSplitOptions.None); }
 
 		/// <summary>The text from the start, under the name the list item listing (ListItemsActivity) calls.</summary>
 		public static string substring(string text, int start) { return text.Substring(start); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool e(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
+		public static bool equalsIgnoreCase(string first, string second) { return EqualsIgnoreCase(first, second); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool equalsIgnoreCase(string first, string second) { return e(first, second); }
-
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool EqualsIgnoreCase(string first, string second) { return e(first, second); }
-
-		/// <summary>The part of the text from start up to (not including) end.</summary>
-		public static string a(string text, int start, int end) { return text.Substring(start, end - start); }
+		public static bool EqualsIgnoreCase(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>The text of the builder from start on.</summary>
-		public static string b(CamlStringBuilder text, int start) { return text.ToString().Substring(start); }
+		public static string Substring(CamlStringBuilder text, int start) { return text.ToString().Substring(start); }
 	}
 
 	/// <summary>The provider's SQL options (DbOptions), as the connections configure them.</summary>

@@ -69,21 +69,21 @@ namespace ODataProvider
 
 			// The end of the current column stores its name together with the text captured in
 			// WriteStart.
-			if(fb == 3 && TextHelper.e(_id, j)) {
+			if(fb == 3 && TextHelper.EqualsIgnoreCase(_id, j)) {
 				if(this.pairs != null) {
 					this.pairs.Add(new NameValue(j, lS));
 				}
 			}
-			else if(TextHelper.e(_id, "after")) {
+			else if(TextHelper.EqualsIgnoreCase(_id, "after")) {
 				// Closing an after block clears Header, so the next before block starts a new
 				// item.
 				if(this.TK != null) {
 					this.TK.Header = null;
 				}
 				fb = 2;
-			} else if(TextHelper.e(_id, "before")) {
+			} else if(TextHelper.EqualsIgnoreCase(_id, "before")) {
 				fb = 1;
-			} else if(TextHelper.e(_id, "sync")) {
+			} else if(TextHelper.EqualsIgnoreCase(_id, "sync")) {
 				this.TK = null;
 				this.pairs = null;
 				fb = 0;
@@ -128,9 +128,9 @@ namespace ODataProvider
 			// remove namespace prefix
 			string _id = Parser(id);
 
-			if((TextHelper.e(_id, "after") || TextHelper.e(_id, "before")) && TK == null) {
+			if((TextHelper.EqualsIgnoreCase(_id, "after") || TextHelper.EqualsIgnoreCase(_id, "before")) && TK == null) {
 				xC = new Exception("The <before> and <after> blocks must be contained in <sync> blocks. More than one set of <before> and <after> blocks must appear in pairs. Error Position: (" + hr.U + "," + hr.KK() + ").");
-			} else if(TextHelper.e(_id, "after")) {
+			} else if(TextHelper.EqualsIgnoreCase(_id, "after")) {
 				// An after block with no before block starts its own item.
 				if(TK.Header == null) {
 					TK.Header = TK.AddItem();
@@ -152,11 +152,11 @@ namespace ODataProvider
 					catch (Exception) {
 					}
 				}
-			} else if(TextHelper.e(_id, "before")) {
+			} else if(TextHelper.EqualsIgnoreCase(_id, "before")) {
 				TK.Header = TK.AddItem();
 				
 				fb = 1;
-			} else if(TextHelper.e(_id, "sync")) {
+			} else if(TextHelper.EqualsIgnoreCase(_id, "sync")) {
 				this.TK = new SyncBlock();
 				sY.Add(TK);
 				
@@ -171,7 +171,7 @@ namespace ODataProvider
 					// Within an item, the before and after blocks must name the same table.
 					if(tableName.Length == 0) {
 						tmp.E = _id;
-					} else if(!TextHelper.e(tableName, _id)) {
+					} else if(!TextHelper.EqualsIgnoreCase(tableName, _id)) {
 						xC = new Exception("The table name does not match. Expected: [" + tableName + "]. Error Position: (" + hr.U + "," + hr.KK() + ").");
 					}
 					
@@ -205,7 +205,7 @@ namespace ODataProvider
 			int index = _id.IndexOf(':');
 			if (index > -1)
 			{
-				_id = TextHelper.a(id, index + 1);
+				_id = TextHelper.Substring(id, index + 1);
 			}
 
 			return _id;

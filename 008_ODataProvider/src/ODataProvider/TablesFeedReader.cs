@@ -293,8 +293,8 @@ namespace ODataProvider
             ValueList<BuilderState> rcr = reader.GetItems();
 
             this.tablex = new TableEntry();
-            this.tablex.Name = rcr.G() == 0 ? TextHelper.a(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).Dk("name");
-            this.tablex.Url = (this.ServiceRoot.EndsWith("/") ? TextHelper.a(this.ServiceRoot, 0, this.ServiceRoot.Length - 1) : this.ServiceRoot);
+            this.tablex.Name = rcr.G() == 0 ? TextHelper.Substring(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).Dk("name");
+            this.tablex.Url = (this.ServiceRoot.EndsWith("/") ? TextHelper.Substring(this.ServiceRoot, 0, this.ServiceRoot.Length - 1) : this.ServiceRoot);
             // table_format is 2 only when the root element was an entry, so a single entry is
             // reported as a Singleton.
             this.tablex.Kind = (this.table_format == 2 ? "Singleton" : "EntitySet");
@@ -466,7 +466,7 @@ namespace ODataProvider
             {
                // The path is popped only while no error is pending. After an exception the path
                // stays out of step, but every later event is ignored anyway.
-               xmlcurrentpath = TextHelper.a(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
+               xmlcurrentpath = TextHelper.Substring(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
             }
          }
          catch (Exception ex)
@@ -545,7 +545,7 @@ namespace ODataProvider
             // the path on the array.
             if (this.exception == null && !s.Equals(""))
             {
-               xmlcurrentpath = TextHelper.a(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
+               xmlcurrentpath = TextHelper.Substring(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
             }
          }
          catch (Exception ex)
@@ -644,7 +644,7 @@ namespace ODataProvider
          // Everything after the first colon is kept, so "atom:feed" becomes "feed". A name with no
          // colon is returned unchanged.
          if (ptagname.IndexOf(':') != -1)
-            tagname = TextHelper.a(ptagname, ptagname.IndexOf(':') + 1);
+            tagname = TextHelper.Substring(ptagname, ptagname.IndexOf(':') + 1);
          return tagname;
       }
 

@@ -20,17 +20,17 @@ namespace ODataProvider {
 				ChildNode2 attribute = (ChildNode2)attributes.DS();
 				string name = attribute.m();
 				string value = attribute.b();
-				// Attribute names are matched by TextHelper.e; any name other than item, attr or
+				// Attribute names are matched by TextHelper.EqualsIgnoreCase; any name other than item, attr or
 				// ns fails at parse time rather than at run time.
-				bool found = !TextHelper.e(name, "item");
+				bool found = !TextHelper.EqualsIgnoreCase(name, "item");
 				if (!found) {
 					itemValue = new RawCodeValue(value, this.element);
 				} else {
-					found = !TextHelper.e(name, "attr");
+					found = !TextHelper.EqualsIgnoreCase(name, "attr");
 					if (!found) {
 						attrValue = new RawCodeValue(value, this.element);
 					} else {
-						found = !TextHelper.e(name, "ns");
+						found = !TextHelper.EqualsIgnoreCase(name, "ns");
 						if (!found) {
 							this.namespaceValue = new RawCodeValue(value, this.element);
 						} else {
@@ -77,8 +77,8 @@ namespace ODataProvider {
 				// removes only "user", even when item was also given.
 				i = (dot = attribute.IndexOf('.')) == -1;
 				if (!i) {
-					item = context.lR(TextHelper.a(attribute, 0, dot));
-					attribute = TextHelper.a(attribute, dot + 1);
+					item = context.lR(TextHelper.Substring(attribute, 0, dot));
+					attribute = TextHelper.Substring(attribute, dot + 1);
 				}
 			}
 			i = keyword.namespaceValue == null || item == null;

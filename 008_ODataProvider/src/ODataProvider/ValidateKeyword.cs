@@ -97,9 +97,9 @@ namespace ODataProvider {
 				int dot = attribute.IndexOf('.');
 				o = dot < 0;
 				if (!o) {
-					itemName = TextHelper.a(attribute, 0, dot);
+					itemName = TextHelper.Substring(attribute, 0, dot);
 					item = context.lR(itemName);
-					attribute = TextHelper.a(attribute, dot + 1);
+					attribute = TextHelper.Substring(attribute, dot + 1);
 				} else {
 					// An attr without a dot falls back to context.i() only when no item was given;
 					// otherwise it is read from the named item.

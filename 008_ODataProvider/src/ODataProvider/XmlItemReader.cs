@@ -485,7 +485,7 @@ namespace ODataProvider {
 				path = "/" + path;
 			}
 			if (path.EndsWith("/")) {
-				path = TextHelper.a(path, 0, path.Length-1);
+				path = TextHelper.Substring(path, 0, path.Length-1);
 			}
 			// "[0]" is the first occurrence, which has no index in the tracked paths, so it is
 			// removed to match them.
@@ -503,12 +503,12 @@ namespace ODataProvider {
 					if (index == segments.Length - 1 && segments[index].IndexOf('[') > 0) {
 						int bracket = segments[index].IndexOf('[');
 						colon = segment.IndexOf(':', 0, bracket);
-						path = path + "/" + TextHelper.a(segment, colon+1, bracket);
-						string predicate = StringHelper.jn(TextHelper.a(segment, bracket), "\\s+|&quot;", "");
+						path = path + "/" + TextHelper.Substring(segment, colon+1, bracket);
+						string predicate = StringHelper.jn(TextHelper.Substring(segment, bracket), "\\s+|&quot;", "");
 						path += predicate;
 					}
 					else {
-						path = path + "/" + TextHelper.a(segment, colon+1, segment.Length);
+						path = path + "/" + TextHelper.Substring(segment, colon+1, segment.Length);
 					}
 				}
 			}
@@ -536,7 +536,7 @@ namespace ODataProvider {
 				}
 				// Predicate detection looks only at the last segment, matching where NormalizePath
 				// keeps predicates.
-				if (checkPredicates && !hasAttributePredicates && TextHelper.a(path, path.LastIndexOf('/')).Contains("[@")) {
+				if (checkPredicates && !hasAttributePredicates && TextHelper.Substring(path, path.LastIndexOf('/')).Contains("[@")) {
 					hasAttributePredicates = true;
 				}
 			}
@@ -843,16 +843,16 @@ namespace ODataProvider {
 			// example, with root "/r", "/r/a[1]/b" becomes "a_1_b", and dots are dropped.
 			if (inValueGroup) { 
 				if (valueGroupPath.Length <= plainPath.X()) {
-					name = TextHelper.b(plainPath, currentPath.Length+1);
+					name = TextHelper.Substring(plainPath, currentPath.Length+1);
 				}
 			} else if (inRepeatGroup) { 
 				int rootLength = currentPath.Length;
 				// With the document root as the repeating element, only the leading slash is
 				// removed.
 				if (rootLength == 1 && currentPath.Equals("/")) {
-					name = useIndexedPath ? TextHelper.b(indexedPath, rootLength) : TextHelper.b(plainPath, rootLength);
+					name = useIndexedPath ? TextHelper.Substring(indexedPath, rootLength) : TextHelper.Substring(plainPath, rootLength);
 				} else if (rootLength < (useIndexedPath ? indexedPath.X() : plainPath.X())) {
-					name = useIndexedPath ? TextHelper.b(indexedPath, rootLength+1) : TextHelper.b(plainPath, rootLength+1);
+					name = useIndexedPath ? TextHelper.Substring(indexedPath, rootLength+1) : TextHelper.Substring(plainPath, rootLength+1);
 				}
 			}
 
@@ -907,12 +907,12 @@ namespace ODataProvider {
 			if (useNamespacePrefix) {
 				int prefixEnd = qualifiedName.IndexOf(':');
 				if (prefixEnd > 0) {
-					currentPrefix = TextHelper.a(qualifiedName, 0, prefixEnd);
+					currentPrefix = TextHelper.Substring(qualifiedName, 0, prefixEnd);
 				}
 			}
 			int colon = localName.IndexOf(':');
 			if (colon > 0) {
-				localName = TextHelper.a(localName, colon+1);
+				localName = TextHelper.Substring(localName, colon+1);
 			}
 			try {
 				if (trackParents && includeUnmapped) {
@@ -1107,7 +1107,7 @@ namespace ODataProvider {
 				levelDepth--;
 			}
 			if (localName.IndexOf(':') > 0) {
-				localName = TextHelper.a(localName, localName.IndexOf(':')+1);
+				localName = TextHelper.Substring(localName, localName.IndexOf(':')+1);
 			}
 			string path = plainPath.ToString();
 			string lookupPath = useIndexedPath ? indexedPath.ToString() : path;
@@ -1178,7 +1178,7 @@ namespace ODataProvider {
 						if (currentValueText.X() > 0) {
 							string suffix = "_" + StringHelper.Gj(occurrenceIndex);
 							if (occurrenceIndex > 0 && column.EndsWith(suffix)) {
-								column = TextHelper.a(column, 0, column.Length-suffix.Length);   
+								column = TextHelper.Substring(column, 0, column.Length-suffix.Length);   
 							}
 						}
 						if(useNamespacePrefix && !StringHelper.GD(currentPrefix)) {
@@ -1287,7 +1287,7 @@ namespace ODataProvider {
 					openNullIndexes.Clear();
 					hasOpenNull = false;
 					if (!StringHelper.GD(repeatXPath)) {
-						currentPath = TextHelper.a(repeatXPath, 0, repeatXPath.Length-2);
+						currentPath = TextHelper.Substring(repeatXPath, 0, repeatXPath.Length-2);
 					}
 				} else {
 					// A value group closes only on the element that opened it. Its joined values
@@ -1314,8 +1314,8 @@ namespace ODataProvider {
 			// The closing tag must match the last segment appended by the start handler; otherwise
 			// the paths no longer line up with the nesting and parsing stops with an error on the
 			// next call.
-			if (!TextHelper.b(plainPath, plainPathMarks[depth]+1).Equals(localName)) {
-				parseError = new CompileException("MIRORELXmlBaseFireEndElement", "Unbalanced element tag: " + TextHelper.b(plainPath, plainPathMarks[depth]+1));
+			if (!TextHelper.Substring(plainPath, plainPathMarks[depth]+1).Equals(localName)) {
+				parseError = new CompileException("MIRORELXmlBaseFireEndElement", "Unbalanced element tag: " + TextHelper.Substring(plainPath, plainPathMarks[depth]+1));
 			}
 			// Each path is truncated back to the length recorded when this element started, so the
 			// marks at this depth must be read before depth is decremented.
@@ -1477,9 +1477,9 @@ namespace ODataProvider {
       int at = path.IndexOf('@', 1);
       if (bracket > 0 && (slash < 0 || bracket < slash)) {
         if (at > 0 && slash < 0) {
-          path = TextHelper.a(path, 0, bracket) + TextHelper.a(path, at);
+          path = TextHelper.Substring(path, 0, bracket) + TextHelper.Substring(path, at);
         } else {
-          path = TextHelper.a(path, 0, bracket) + (slash > 0 ? TextHelper.a(path, slash) : "");
+          path = TextHelper.Substring(path, 0, bracket) + (slash > 0 ? TextHelper.Substring(path, slash) : "");
         }
       }
       if(outputFormat == XmlOutput) {

@@ -139,13 +139,13 @@ namespace ODataProvider {
 					// attribute needs predicate matching.
 					if (key.Contains("[@")) {
 						int slash = key.LastIndexOf('/');
-						int predicate = TextHelper.a(key, slash).IndexOf("[@");
+						int predicate = TextHelper.Substring(key, slash).IndexOf("[@");
 						if (predicate > 0) {
 							this.hasAttributePaths = true;
 							if (this.attributePaths == null) {
 								this.attributePaths = new NameValueStore();
 							}
-							this.attributePaths.s(TextHelper.a(key, 0, slash + predicate), "");
+							this.attributePaths.s(TextHelper.Substring(key, 0, slash + predicate), "");
 						}
 					}
 				}
@@ -191,7 +191,7 @@ namespace ODataProvider {
 				}
 				int colon = name.IndexOf(':');
 				if (colon > 0) {
-					this.localName = TextHelper.a(name, colon + 1);
+					this.localName = TextHelper.Substring(name, colon + 1);
 				} else {
 					this.localName = name;
 				}
@@ -205,7 +205,7 @@ namespace ODataProvider {
 						this.repeatPaths.s(this.currentPath, "");
 					}
 					if (this.hasWildcards && this.outputBuffer.CurrentPath().Equals(this.currentPath) && this.currentPath.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-						path = TextHelper.a(this.currentPath, 0, this.currentPath.Length - 1) + this.lastElementName;
+						path = TextHelper.Substring(this.currentPath, 0, this.currentPath.Length - 1) + this.lastElementName;
 						this.repeatPaths.s(path, "");
 					}
 				} else {
@@ -277,7 +277,7 @@ namespace ODataProvider {
 				return;
 			}
 			if (name.IndexOf(':') > 0) {
-				this.localName = TextHelper.a(name, name.IndexOf(':') + 1);
+				this.localName = TextHelper.Substring(name, name.IndexOf(':') + 1);
 			} else {
 				this.localName = name;
 			}
@@ -319,7 +319,7 @@ namespace ODataProvider {
 				// Containers under a wildcard are looked up by their concrete name, the pattern
 				// with the final marker replaced by the element name.
 				if (this.hasWildcards && path.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-					if (this.repeatPaths.ContainsKey(TextHelper.a(path, 0, path.Length - 1) + this.localName)) {
+					if (this.repeatPaths.ContainsKey(TextHelper.Substring(path, 0, path.Length - 1) + this.localName)) {
 						this.pathStack.Pop();
 						this.PopPath();
 						return;
@@ -411,7 +411,7 @@ namespace ODataProvider {
 					// A value under a wildcard pattern is stored under the concrete element name
 					// instead of the marker.
 					if (this.hasWildcards && this.wildcardPaths.Contains(path) && path.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-						path = TextHelper.a(path, 0, path.Length - 1) + name;
+						path = TextHelper.Substring(path, 0, path.Length - 1) + name;
 					}
 					this.outputBuffer.AddHeader(path, this.valueBuilder.ToString());
 				}
