@@ -37,10 +37,7 @@ namespace ODataProvider
 	internal static class ArrayHelper
 	{
 		/// <summary>The time now, in milliseconds.</summary>
-		public static long O() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
-
-		/// <summary>Copies length items from one array to another.</summary>
-		public static void t(Array source, int sourceIndex, Array target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }
+		public static long CurrentTimeMillis() { return DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond; }
 
 		/// <summary>Copies length items from one array to another.</summary>
 		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length) { Array.Copy(source, sourceIndex, target, targetIndex, length); }

@@ -454,7 +454,7 @@ namespace ODataProvider
 		public long w;
 
 		/// <summary>Whether more than the seconds have passed since the value was stored.</summary>
-		public bool IsExpired(int seconds) { return ArrayHelper.O() - w > seconds * 1000L; }
+		public bool IsExpired(int seconds) { return ArrayHelper.CurrentTimeMillis() - w > seconds * 1000L; }
 	}
 }
 

@@ -14,7 +14,7 @@ namespace ODataProvider
 
 		public CatalogRegistry()
 		{
-			createdAt = ArrayHelper.O();
+			createdAt = ArrayHelper.CurrentTimeMillis();
 			this.State = CacheEnums.CacheState.live;
 			catalogs = new StringDictionary<string, CatalogEntry>();
 		}
@@ -160,7 +160,7 @@ namespace ODataProvider
 			{
 				return false;
 			}
-			long inx = ArrayHelper.O() - createdAt;
+			long inx = ArrayHelper.CurrentTimeMillis() - createdAt;
 			return inx > intervalSecs * 1000;
 		}
 	}

@@ -44,7 +44,7 @@ internal class ChunkedPageReader : ILinkSink, IParallelPageSource {
 			r2.vQ("[Read] prepare read page [").vQ(r1).vQ(", ").vQ(r3).vQ("/").vQ(r4).vQ("].");
 			R.WriteLog(r2.ToString(), 2);
 		}
-		var r5 = ArrayHelper.O();
+		var r5 = ArrayHelper.CurrentTimeMillis();
 		while ( true ) {
 			bgx = buffer.r(r5);
 			if (bgx == null) {
@@ -118,7 +118,7 @@ internal class ChunkedPageReader : ILinkSink, IParallelPageSource {
 	}
 	private void StartJobs() {
 		if (f == 0) {
-			f = ArrayHelper.O();
+			f = ArrayHelper.CurrentTimeMillis();
 		}
 		var r = QueryFactory.a(q, o, g);
 		ILinkSink.a(R, r);

@@ -604,13 +604,13 @@ namespace ODataProvider {
     void Execute(String method) {
         try
             {
-                long start = ArrayHelper.O();
+                long start = ArrayHelper.CurrentTimeMillis();
                 // This flag must be cleared on every call; otherwise a refusal from an earlier
                 // call would also discard the next healthy connection.
                 discardConnection = false; // reset indicator that we want to close the connection when returning to pool
                 SendRequest(method);
 
-                long end = ArrayHelper.O();
+                long end = ArrayHelper.CurrentTimeMillis();
 
                 /*
                     * Log info at level 2: connection, request, and timing
@@ -1654,7 +1654,7 @@ namespace ODataProvider {
     void AppendLog(ResponseLogBuffer log, byte[] data, int offset, int length) {
         int free = log.Buffer.Length - log.ByteCount;
         if (free >= length) {
-            ArrayHelper.t(data, offset, log.Buffer, log.ByteCount, length);
+            ArrayHelper.Copy(data, offset, log.Buffer, log.ByteCount, length);
             log.ByteCount += length;
         } else {
             if (log.ByteCount > 0) {
@@ -1664,7 +1664,7 @@ namespace ODataProvider {
             log.ByteCount = 0;
             log.Buffer = new byte[log.Buffer.Length];
             if (length < log.Buffer.Length) {
-                ArrayHelper.t(data, offset, log.Buffer, 0, length);
+                ArrayHelper.Copy(data, offset, log.Buffer, 0, length);
                 log.ByteCount += length;
             } else {
                 log.WriteBytes(request.pe(), request.MY(), data, offset, length);

@@ -113,16 +113,16 @@ namespace ODataProvider {
 				if (this.size == this.capacity) {
 					this.capacity *= 2;
 					newNames = new string[this.capacity];
-					ArrayHelper.t(this.names, 0, newNames, 0, this.size);
+					ArrayHelper.Copy(this.names, 0, newNames, 0, this.size);
 					this.names = newNames;
 					newCounts = new int[this.capacity];
-					ArrayHelper.t(this.counts, 0, newCounts, 0, this.size);
+					ArrayHelper.Copy(this.counts, 0, newCounts, 0, this.size);
 					this.counts = newCounts;
 					newSeenNames = new ObjectList2[this.capacity];
-					ArrayHelper.t(this.seenNames, 0, newSeenNames, 0, this.size);
+					ArrayHelper.Copy(this.seenNames, 0, newSeenNames, 0, this.size);
 					this.seenNames = newSeenNames;
 					newSeenCounts = new ObjectList2[this.capacity];
-					ArrayHelper.t(this.seenCounts, 0, newSeenCounts, 0, this.size);
+					ArrayHelper.Copy(this.seenCounts, 0, newSeenCounts, 0, this.size);
 					this.seenCounts = newSeenCounts;
 				}
 				// The sibling lists for a level are kept while children are pushed and popped, so

@@ -32,7 +32,7 @@ namespace ODataProvider {
 	}
 	public void OnStateChanged(int p) {
 		if (p == 3)
-			EndTime = ArrayHelper.O();
+			EndTime = ArrayHelper.CurrentTimeMillis();
 	}
 	} // PageSlot
 	private PageSlot[] slots;
@@ -79,7 +79,7 @@ namespace ODataProvider {
 			if ( r1.State == 0 ) {
 				slotSemaphore.WaitOne();
 				r1.NextToken = null;
-				r1.StartTime = ArrayHelper.O();
+				r1.StartTime = ArrayHelper.CurrentTimeMillis();
 				var r4 = QueryFactory.o(q, o, C, g, r1);
 				r1.Reader = new QueryReader(R, r4);
 				r1.Reader.m();
@@ -87,8 +87,8 @@ namespace ODataProvider {
 				r1.State = 1;
 			} else if (r1.State == 2) {
 				// t is a deadline in milliseconds. With 30 seconds it is now plus 30000.
-				var t = timeoutSeconds * 1000 + ArrayHelper.O();
-				while ( (r1.State == 2) && (ArrayHelper.O() < t) )
+				var t = timeoutSeconds * 1000 + ArrayHelper.CurrentTimeMillis();
+				while ( (r1.State == 2) && (ArrayHelper.CurrentTimeMillis() < t) )
 					MonitorHelper.P(r1, 20);
 				// A slot still in state 2 after the wait has nothing new to read, so null is
 				// returned and no page is read.
@@ -278,12 +278,12 @@ namespace ODataProvider {
 				if (closing == true)
 					return;
 				lock ( r ) {
-					f = ArrayHelper.O();
+					f = ArrayHelper.CurrentTimeMillis();
 					var r1 = ILinkSink.V(g);
 					r1.s("rows@next", p);
 					r.NextToken = null;
 					r.Token = p;
-					r.StartTime = ArrayHelper.O();
+					r.StartTime = ArrayHelper.CurrentTimeMillis();
 					var r4 = QueryFactory.o(q, o, C, r1, r);
 					r.Reader = new QueryReader(R, r4);
 					r.Reader.m();

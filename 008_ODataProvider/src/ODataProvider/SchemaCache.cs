@@ -556,7 +556,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = columninfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			columnCache.O(key, ci);
 		}
 
@@ -564,7 +564,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = indexinfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			indexCache.O(key, ci);
 		}
 
@@ -572,7 +572,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = spparameterinfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			parameterCache.O(key, ci);
 		}
 

@@ -31,7 +31,7 @@ namespace ODataProvider {
 		}
 		// A value of 0 in f means timing has not started yet, so the row count is reset as well.
 		if (this.f == 0) {
-			this.f = ArrayHelper.O();
+			this.f = ArrayHelper.CurrentTimeMillis();
 			l = 0;
 		}
 		var r2 = QueryFactory.a(q, o, r1);
@@ -64,7 +64,7 @@ namespace ODataProvider {
 			this.pendingToken = null;
 		}
 		ReportPage(r, bgx.G());
-		f = ArrayHelper.O();
+		f = ArrayHelper.CurrentTimeMillis();
 		return bgx;
 	}
 	public override String GetNextToken() {

@@ -2095,7 +2095,7 @@ namespace ODataProvider
 			CamlStringBuilder message = new CamlStringBuilder();
 
 			message.vQ("Executed connect: ");
-			long started = ArrayHelper.O();
+			long started = ArrayHelper.CurrentTimeMillis();
 			try
 			{
 				if (dataAccess == null)
@@ -2118,7 +2118,7 @@ namespace ODataProvider
 				throw new CompileException("", ErrorFormatter.X(ex), ex);
 			}
 
-			long finished = ArrayHelper.O();
+			long finished = ArrayHelper.CurrentTimeMillis();
 			message.vQ("Success: (" + (finished - started) + " ms)");
 			WriteLog(message.ToString(), 4);
 		}
@@ -2128,7 +2128,7 @@ namespace ODataProvider
 			CamlStringBuilder message = new CamlStringBuilder();
 			
 			message.vQ("Executed sys_disconnect: ");
-			long started = ArrayHelper.O();
+			long started = ArrayHelper.CurrentTimeMillis();
 			try
 			{
 				IDataAccess access = GetDataAccess();
@@ -2142,7 +2142,7 @@ namespace ODataProvider
 				// A disconnect failure is logged and swallowed, so Close still runs ResetState.
 				return;
 			}
-			long finished = ArrayHelper.O();
+			long finished = ArrayHelper.CurrentTimeMillis();
 			message.vQ("Success: (" + (finished - started) + " ms)");
 			WriteLog(message.ToString(), 4);
 		}
@@ -3625,7 +3625,7 @@ namespace ODataProvider
 			public override EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 			{
 				owner.WriteLog(LogMessages.O("Executing catalog query."), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.CatalogInfo[] catalogs;
 				long finished;
 				try
@@ -3642,7 +3642,7 @@ namespace ODataProvider
 							catalogs = new EvdeFen.Sql.CatalogInfo[0];
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed catalog query,"),
@@ -3677,7 +3677,7 @@ namespace ODataProvider
 				{
 					(catalog == null) ? "<NULL>" : catalog
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SchemaInfo[] schemas;
 				long finished;
 				try
@@ -3720,7 +3720,7 @@ namespace ODataProvider
 							schemas = adjusted;
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed schema query: [{0}],", new object[1]
@@ -3761,13 +3761,13 @@ namespace ODataProvider
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] tables;
 				long finished;
 				try
 				{
 					tables = ListTableInfosCore(catalog, schema, table, null, TableListKind.A);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
@@ -3808,13 +3808,13 @@ namespace ODataProvider
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] tables;
 				long finished;
 				try
 				{
 					tables = ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.A);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
@@ -3855,7 +3855,7 @@ namespace ODataProvider
 				{
 					(view == null) ? "<NULL>" : view
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] views;
 				long finished;
 				try
@@ -3866,7 +3866,7 @@ namespace ODataProvider
 					string[] viewTypes = new string[1];
 					viewTypes[0] = "VIEW";
 					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, TableListKind.V);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed view schema query: [{0}],", new object[1]
@@ -3907,7 +3907,7 @@ namespace ODataProvider
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.ColumnInfo[] columns;
 				long finished;
 				try
@@ -3975,7 +3975,7 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed column schema query: [{0}],", new object[1]
@@ -4016,7 +4016,7 @@ namespace ODataProvider
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SpInfo[] procedures;
 				long finished;
 				try
@@ -4061,7 +4061,7 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
@@ -4102,7 +4102,7 @@ namespace ODataProvider
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SpParameterInfo[] parameters;
 				long finished;
 				try
@@ -4149,7 +4149,7 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
@@ -4190,7 +4190,7 @@ namespace ODataProvider
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.IndexInfo[] indexes;
 				long finished;
 				try
@@ -4237,7 +4237,7 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
 						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]

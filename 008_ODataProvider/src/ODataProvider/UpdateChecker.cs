@@ -29,7 +29,7 @@ namespace ODataProvider
 		private static readonly string NETSKEY = "CHECK_KEY_PLACEHOLDER";
 		private static readonly int ALLOWED_QUERY_COUNT = 10;
 		/// <summary>
-		/// Interval between checks, in the units returned by ArrayHelper.O().
+		/// Interval between checks, in the units returned by ArrayHelper.CurrentTimeMillis().
 		/// </summary>
 		private static readonly int UPDATE_INTERVAL = 300000;
 		
@@ -83,7 +83,7 @@ namespace ODataProvider
 				if (!shouldCheck()) {
 					return;
 				}
-				lastCheckTime = ArrayHelper.O();
+				lastCheckTime = ArrayHelper.CurrentTimeMillis();
 
 				// An overflowed count is reported as long.MaxValue rather than as a negative
 				// number.
@@ -122,7 +122,7 @@ namespace ODataProvider
 		private bool shouldCheck() {
 			// Due when no check has run yet or when UPDATE_INTERVAL or more has passed since the
 			// last one.
-			if (lastCheckTime <= -1 || !(ArrayHelper.O() - lastCheckTime < UPDATE_INTERVAL)) {
+			if (lastCheckTime <= -1 || !(ArrayHelper.CurrentTimeMillis() - lastCheckTime < UPDATE_INTERVAL)) {
 				return true;
 			}
 			return false;
@@ -287,7 +287,7 @@ namespace ODataProvider
 					data = new byte[1 + sendData.Length];
 					// The leading version byte lets the receiver tell message formats apart.
 					data[0] = MESSAGE_VERSION;
-					ArrayHelper.t(sendData, 0, data, 1, sendData.Length);
+					ArrayHelper.Copy(sendData, 0, data, 1, sendData.Length);
 				}
 				catch (Exception) {
 				}
@@ -486,7 +486,7 @@ namespace ODataProvider
 					byte[] strbytes = StringHelper.Ug(keyText, "utf-8");
 					// The key text is cut or zero-padded to 16 bytes, which are read as four
 					// little-endian words.
-					ArrayHelper.t(strbytes, 0, tmpKey, 0, strbytes.Length < 16 ? strbytes.Length : 16);
+					ArrayHelper.Copy(strbytes, 0, tmpKey, 0, strbytes.Length < 16 ? strbytes.Length : 16);
 				}
 				catch (Exception) {
 				}
